@@ -1,0 +1,25 @@
+''' <summary>
+''' The members are numbered implicitly from 1 after None. Inserting a member shifts every later
+''' value.
+''' </summary>
+Public Enum TrackingEventType As Int16
+    None = 0
+    Lager
+    Produktion
+    InterneFA
+    EKBeleg
+    VKBeleg
+    Inventur
+    Custom
+    ApplicatorImport
+    Kommissionierung
+    InterneKommissionierung
+    Create
+    Mde
+    Konsi
+    Manuell
+    VerbundSetzen
+    VerbundLoeschen
+    CreateIntermandanten
+    Import
+End Enum

@@ -1,0 +1,31 @@
+using System.Collections.Generic;
+using System.Data;
+using belnetor.Shared.Data;
+
+namespace belnetor.RENROZO.Chargen
+{
+    /// <summary>
+    /// Fixed scheme: machine (2 digits), last year digit, day of year (3 digits), then hour and
+    /// minute.
+    /// </summary>
+    public class ChargeGenLJTU : IChargenummerGenerator
+    {
+        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem)
+        {
+            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<ChargeItem>());
+        }
+        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem, List<ChargeItem> cacheChargenGenerated)
+        {
+            if (cacheChargenGenerated == null) cacheChargenGenerated = new List<ChargeItem>();
+            // A null machine number throws here.
+            string maschienenNrPadded = chargeItem.MaschinenNr.PadLeft(2, '0');
+            string year = chargeItem.ErstelltDatum.GetValueOrDefault().Year.ToString().Substring(3);
+            string dayOfYear = chargeItem.ErstelltDatum.GetValueOrDefault().DayOfYear.ToString().PadLeft(3, '0');
+            // "hh" is the 12-hour clock, so 01:05 and 13:05 give the same "0105".
+            string minute = chargeItem.ErstelltDatum.GetValueOrDefault().ToString("hhmm");
+
+            chargeItem.Charge = maschienenNrPadded + year + dayOfYear + minute;
+            return chargeItem;
+        }
+    }
+}

@@ -1,0 +1,14 @@
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// The BeforeSave variants are 3 and 4, declared out of numeric order.
+    /// </summary>
+    public enum KalkulationGewichte : short
+    {
+        KeineKalkulation = 0,
+        KalkUeberBelegPaletten = 1,
+        KalkUeberBelegPalettenBeforeSave = 3, 
+        KalkUeberStammdaten = 2,
+        KalkUeberStammdatenBeforeSave = 4
+    }
+}

@@ -1,0 +1,12 @@
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// Backed by short, so converting from int needs an explicit cast.
+    /// </summary>
+    public enum LadungstraegerVerursacher : short
+    {
+        Automatisch = 0,
+        Lieferung = 1,
+        Ruecklieferung = 2
+    }
+}

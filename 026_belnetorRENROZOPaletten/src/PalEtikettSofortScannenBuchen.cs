@@ -1,0 +1,13 @@
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// Value 2 is unassigned, so keep 3 and 4 as they are.
+    /// </summary>
+    public enum PalEtikettSofortScannenBuchen
+    {
+        NichtScannen = 0,
+        SofortScannen = 1,
+        SofortScannenUndBuchen = 3,
+        SofortScannenAusArbeitsplatz = 4
+    }
+}

@@ -1,0 +1,16 @@
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// 1-3 cover NotInBestand and 4-6 InBestand, each in Warning, Error, Info order.
+    /// </summary>
+    public enum PalettenBestandCheck
+    {
+        NoMessage = 0,
+        WarningMessageNotInBestand = 1,
+        ErrorMessageNotInBestand = 2,
+        InfoMessageNotInBestand = 3,
+        WarningMessageInBestand = 4,
+        ErrorMessageInBestand = 5,
+        InfoMessageInBestand = 6
+    }
+}

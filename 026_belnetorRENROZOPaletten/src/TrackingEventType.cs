@@ -1,0 +1,29 @@
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// Values 0-18 are consecutive and Customized is 99, so 19 to 98 are unassigned.
+    /// </summary>
+    public enum TrackingEventType
+    {
+        None = 0,
+        Lager = 1,
+        Produktion = 2,
+        InterneFA = 3,
+        EKBeleg = 4,
+        VKBeleg = 5,
+        Inventur = 6,
+        Custom = 7,
+        ApplicatorImport = 8,
+        Kommissionierung = 9,
+        InterneKommissionierung = 10,
+        Create = 11,
+        Mde = 12,
+        Konsi = 13,
+        Manuell = 14,
+        VerbundSetzen = 15,
+        VerbundLoeschen = 16,
+        CreateIntermandanten = 17,
+        Import = 18,
+        Customized = 99
+    }
+}

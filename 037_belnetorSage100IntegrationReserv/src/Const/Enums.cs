@@ -1,0 +1,73 @@
+namespace belnetor.Sage100.Integration.Reservierung.Const
+{
+	public static class Enums
+	{
+		/// <summary>
+		/// Colour slots for showing batches. 0 means no colour.
+		/// </summary>
+		public enum Farbnummern : short
+		{
+			None = 0,
+			Color1 = 1,
+			Color2 = 2,
+			Color3 = 3,
+			Color4 = 4
+		}
+
+		public enum ModusFarblicheDarstellungDatum
+		{
+			Verfallsdatum = 0,
+			RestlaufzeitHersteller = 1,
+			RestlaufzeitZentrallager = 2,
+			RestlaufzeitVerkaufsstelle = 3,
+			RestlaufzeitEndverbraucher = 4
+		}
+
+		public enum ReservierungErfassungModus
+		{
+			/// <summary>
+			/// -1 means the mode is taken from the document type instead of being set here.
+			/// </summary>
+			ByBelegart = -1,
+			Manuell = 0,
+			Automatisch = 1
+		}
+
+		public enum ReservierungModus
+		{
+			Keine = 0,
+			Immer = 1,
+			Kundenbezogen = 2,
+			Artikelbezogen = 3,
+			ArtikelKundenbezogen = 4
+		}
+
+		public enum ReservierungWirkung
+		{
+			Negativ = -1,
+			Keine = 0,
+			Positiv = 1,
+			/// <summary>
+			/// 2 means no stock effect of its own, but reservations are carried over from the
+			/// reference document.
+			/// </summary>
+			KeineAberUebernahmeAusRefBeleg = 2
+		}
+
+        public enum SecurityApps : int
+        {
+            SecurityAppUnknown = 0,
+            SecurityAppReservierungen = 93
+        }
+
+        /// <summary>
+        /// The stored values 0 and 1 choose between item stock and shipping-unit stock. Lookups in
+        /// ZukunftigerLagerBestandData always use Versandeinheiten.
+        /// </summary>
+        public enum ReservierungDatenherkunftBestand
+        {
+            Artikel = 0,
+            Versandeinheiten = 1
+        }
+    }
+}

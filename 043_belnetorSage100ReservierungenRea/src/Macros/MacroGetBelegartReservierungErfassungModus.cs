@@ -1,0 +1,68 @@
+using belnetor.Sage100.Integration;
+using belnetor.Sage100.Integration.Logging;
+using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using belnetor.Sage100.Integration.Reservierung.Data;
+using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
+using Renlarex.OfficeLine.Shared.RealTimeData.MacroExtensions;
+using Renlarex.Shared.RealTimeData.Common;
+using Renlarex.OfficeLine.Shared.RealTimeData.Logic;
+using Renlarex.OfficeLine.Wawi.Tools;
+
+namespace belnetor.Sage100.Reservierungen.RealTimeData.Macros
+{
+    /// <summary>
+    /// Liefert ReservierungErfassungModus für gegebenenfalls Belegart
+    /// </summary>
+    public class MacroGetBelegartReservierungErfassungModus : MacroProcessBase
+    {
+        protected override string Name => GetType().Name;
+        protected override NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage)
+        {
+            TraceLog.LogVerbose("MacroProcess.Execute '" + Name + "'");
+
+            try
+            {
+                // Parameter names keep their leading underscore; at least one of the two must have
+                // a non-blank value.
+                var erfassungsart = parameters.TryGetItem("_Erfassungsart");
+                var belegkennzeichnung = parameters.TryGetItem("_BelegKennzeichen");
+
+                if ((erfassungsart == null || string.IsNullOrWhiteSpace(erfassungsart.Value)) &&
+                    (belegkennzeichnung == null || string.IsNullOrWhiteSpace(belegkennzeichnung.Value)))
+                {
+                    throw new System.ArgumentException("Parameter '_Erfassungsart' und/oder '_BelegKennzeichen' nicht angegeben.");
+                }
+
+                // If only the document marker is given, mode 0 of Erfassungsart is passed on.
+                Erfassungsart ea = 0;
+
+                // Erstmal Erfassungsart
+                if (erfassungsart != null && !string.IsNullOrWhiteSpace(erfassungsart.Value))
+                    ea = (Erfassungsart)erfassungsart.GetInt32();
+
+                // belegkennzeichnung.Value is read even when the marker parameter is missing, so a
+                // call with only _Erfassungsart fails here and ends in the cancel branch.
+                ReservierungErfassungModus erfassungModus = ReservierungDataAbf.GetErfassungModus(Mandant, ea, belegkennzeichnung.Value);
+
+                // Written back as short, so the caller gets the mode as its numeric value.
+                parameters.SetParameter("_ReservierungErfassungModus", (short)erfassungModus);
+
+                return parameters;
+            }
+            catch (System.Exception ex)
+            {
+                TraceLog.LogException(ex);
+                // Errors do not throw; the macro is cancelled and the message is passed on, with
+                // the parameters returned unchanged.
+                cancel = true;
+                cancelMessage = ex.Message;
+                return parameters;
+            }
+        }
+
+        protected override void Prepare()
+        {
+            TraceLog.LogVerbose("MacroProcess.Prepare '" + Name + "'");
+        }
+    }
+}

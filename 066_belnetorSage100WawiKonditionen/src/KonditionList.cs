@@ -1,0 +1,57 @@
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.Linq;
+using belnetor.Sage100.Wawi.Konditionen.Entities;
+using Renlarex.OfficeLine.Shared;
+
+namespace belnetor.Sage100.Wawi.Konditionen
+
+{
+    public class KonditionList : KeyedCollection<string, KonditionAbfItem>
+    {
+        public string Artikelnummer { get; set; }
+        public int AuspraegungId { get; set; }
+
+        /// <summary>
+        /// CollectionKey must be unique, or adding the item throws.
+        /// </summary>
+        protected override string GetKeyForItem(KonditionAbfItem item)
+        {
+            return item.CollectionKey;
+        }
+
+        private ApplicationStateInfo _errors = new ApplicationStateInfo();
+
+        /// <summary>
+        /// A null Betrag counts as 0, and an empty list totals 0.
+        /// </summary>
+        public decimal GetBetragRechnungswirksam => this.Where(k => k.KonditionTyp == Constants.KonditionTyp.Rechnungswirksam).Sum(k => k.Betrag ?? 0);
+
+        public decimal GetBetragRechnungsUnwirksam => this.Where(k => k.KonditionTyp == Constants.KonditionTyp.RechnungsUnwirksam).Sum(k => k.Betrag ?? 0);
+
+        public ApplicationStateInfo Errors { get => _errors; set => _errors = value; }
+
+        public bool IsIdentical(KonditionList identicalTo, Constants.KonditionTyp[] konditionTypes) 
+        {
+            // types to compare
+            var toCheckList = konditionTypes == null ? this.ToList() : this.Where(k => konditionTypes.Contains(k.KonditionTyp.GetValueOrDefault())).ToList();
+            // The filtered count is compared with all of identicalTo, unfiltered, so identicalTo
+            // must already hold only the requested types.
+            if (toCheckList.Count != identicalTo.Count) return false;
+            // Only checks that each KonditionID here also occurs in identicalTo, so duplicate IDs
+            // can let two differing lists pass.
+            if (toCheckList.Where(p => !identicalTo.Any(l => p.KonditionID == l.KonditionID)).Any()) return false;
+            return true;
+        }
+
+        public void ResetVKKey()  // Das Angebot hat einen Kondition mit dem Key 12, wird das Dokument neu erstellt, exestiert vll eine Position im MA-Verkauf die dort schon eine Kondition hat -> Fehler bei Speichern. Daher muss der Key auf 0 gesetzt werden.
+        {
+            foreach (var item in this)
+            {
+                // Setting BelPosID to 0 unlinks every condition from its line, so saving into a
+                // new document does not clash with an existing position's condition.
+                item.BelPosID = 0;
+            }
+        }
+    }
+}

@@ -1,0 +1,12 @@
+namespace belnetor.Sage100.Wawi.Mde.Freigabe
+{
+    /// <summary>
+    /// Chooses whether every document position or only the selected positions are released.
+    /// </summary>
+    public enum BelegPositionFreigabeModus
+        : short
+    {
+        AlleBelegPositionen = 0,
+        SelektierteBelegPositionen = 1
+    }
+}

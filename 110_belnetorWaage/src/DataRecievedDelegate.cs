@@ -1,0 +1,6 @@
+namespace belnetor.Waage;
+
+/// <summary>
+/// Signature for handlers that get reply text from the TCP helpers.
+/// </summary>
+public delegate void DataRecievedDelegate(object senger, DataRecievedEventArgs e);

@@ -1,0 +1,6 @@
+namespace  belnetor.Waage;
+
+/// <summary>
+/// Handlers may set Cancel on the arguments.
+/// </summary>
+public delegate void NotificationRecievedDelegate(object sender, WaageEventArgs e);

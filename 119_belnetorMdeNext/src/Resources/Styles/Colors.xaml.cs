@@ -1,0 +1,8 @@
+using belnetor.Mde.Next.Models;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Resources.Styles {
+    partial class Colors {
+    }
+}

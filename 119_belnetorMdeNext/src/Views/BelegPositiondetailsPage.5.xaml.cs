@@ -1,0 +1,17 @@
+using belnetor.Mde.Next.Extensions;
+using belnetor.Mde.Next.Services;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Data;
+
+using Xamarin.CommunityToolkit.Extensions;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Views
+{
+	[XamlFilePath("Views\\BelegPositiondetailsPage.xaml")]
+	[XamlCompilation(XamlCompilationOptions.Compile)]
+	public partial class BelegPositiondetailsPage : TabbedPage
+	{
+	}
+}

@@ -1,0 +1,25 @@
+using Microsoft.Extensions.Logging;
+using belnetor.Extensions.Data;
+
+using Xamarin.Forms;
+using belnetor.Mde.Next.Data.Models;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Views {
+    #region Tabs
+
+    /// <summary>
+    /// Interaction logic for BelegPositiondetailsPage.xaml
+    /// </summary>
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+
+    public partial class BelegPositiondetailsPage : TabbedPage {
+        /// <summary>
+        /// Creates the tabbed page without loading any content, so its Children collection starts
+        /// empty.
+        /// </summary>
+        public BelegPositiondetailsPage() {
+        }
+    }
+    #endregion
+}

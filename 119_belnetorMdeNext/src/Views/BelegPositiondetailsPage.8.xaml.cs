@@ -1,0 +1,11 @@
+using Xamarin.CommunityToolkit.Extensions;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Views
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class BelegPositiondetailsPage : TabbedPage
+    {    
+    }
+}

@@ -1,0 +1,12 @@
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Views
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class BelegPositionenPage : ContentPage
+    {
+    }
+}

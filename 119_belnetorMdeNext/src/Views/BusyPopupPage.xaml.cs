@@ -1,0 +1,18 @@
+using Rg.Plugins.Popup.Pages;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Views
+{
+    [XamlFilePath("Views\\Dialogs\\BusyPopupPage.xaml")]
+    public partial class BusyPopupPage : PopupPage
+    {
+        /// <summary>
+        /// Busy overlay page; background taps don't close it, so code must pop it.
+        /// </summary>
+        public BusyPopupPage()
+        {
+            this.InitializeComponent();
+        }
+    }
+}

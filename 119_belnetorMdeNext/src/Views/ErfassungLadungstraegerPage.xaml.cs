@@ -1,0 +1,58 @@
+using belnetor.Mde.Next.Controls;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.Resources;
+using belnetor.Mde.Next.Services;
+using belnetor.Mde.Next.ViewModels;
+using System.Linq;
+using Xamarin.CommunityToolkit.Helpers;
+using Xamarin.Forms;
+using Xamarin.Forms.Internals;
+using Xamarin.Forms.Xaml;
+
+namespace belnetor.Mde.Next.Views
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class ErfassungLadungstraegerPage : AndroidBackButtonContentPage
+    {
+        /// <summary>
+        /// Page for picking load carriers. The view model supplied here replaces the one the XAML
+        /// creates, so the caller owns the view model whose task result it awaits.
+        /// </summary>
+        public ErfassungLadungstraegerPage(LadungstraegerListViewModel vm)
+        {
+           
+            InitializeComponent();
+            // The view model moves focus back to the barcode field through this delegate, without
+            // holding a reference to the page.
+            vm.SetFocus = (s) => BarcodeInput.Focus();
+            BindingContext = vm;
+            CustomBackButtonAction = () => OnBackButtonPressed();
+        }
+
+        protected override bool OnBackButtonPressed()
+        {
+            try
+            {
+                // IsBusy blocks a second back press while the first is still running.
+                if (IsBusy) return true;
+                IsBusy = true;
+                var vm = BindingContext as LadungstraegerListViewModel;
+                // Back hands the caller an empty sequence, not null. SetResult throws if the
+                // result was already set.
+                vm._taskCompletionSource.SetResult(Enumerable.Empty<MdeBelegLadungstraeger>());
+                Navigation.PopAsync();
+                return true;
+            }
+            finally
+            {
+                IsBusy = false;
+            }
+        }
+
+        protected override void OnAppearing()
+        {
+            base.OnAppearing();
+            BarcodeInput.Focus();
+        }
+    }
+}

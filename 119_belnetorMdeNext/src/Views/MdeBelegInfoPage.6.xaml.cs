@@ -1,0 +1,7 @@
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+namespace belnetor.Mde.Next.Views;
+[XamlCompilation(XamlCompilationOptions.Compile)]
+public partial class MdeBelegInfoPage : ContentPage
+{
+}

@@ -1,0 +1,12 @@
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+using belnetor.Mde.Next.ViewModels;
+
+
+namespace belnetor.Mde.Next.Views;
+
+
+[XamlCompilation(XamlCompilationOptions.Compile)]
+public partial class SeriennummerPage : ContentPage
+{}
