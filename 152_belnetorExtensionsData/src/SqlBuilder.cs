@@ -85,7 +85,7 @@ namespace belnetor.Extensions.Data
             return sql;
         }
 
-        public static string UpdateSqlTemplate<T>(T item, string ignoreProperties)
+        public static string UpdateSqlTemplate<T>(T item, string ignoreProperties = null)
         {
             // Each pair maps the stored column to the parameter named after the property, e.g.
             // "[Col]=@Prop".

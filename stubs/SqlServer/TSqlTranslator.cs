@@ -1,0 +1,176 @@
+// Stand-in for Microsoft SQL Server: translates the T-SQL the project sends into SQLite's dialect.
+// Only the constructs the project's statements use are handled (see README, "SQL Server stand-in").
+using System;
+using System.Collections.Generic;
+using System.Text;
+using System.Text.RegularExpressions;
+
+namespace SqlServerStandIn
+{
+    public static class TSqlTranslator
+    {
+        private const char Mark = '\u0001';
+        private const RegexOptions Opt = RegexOptions.IgnoreCase | RegexOptions.CultureInvariant;
+
+        private const string Hint = @"(?:NOLOCK|READUNCOMMITTED|READCOMMITTED|UPDLOCK|ROWLOCK|HOLDLOCK|READPAST|TABLOCKX?|XLOCK|PAGLOCK|NOWAIT|REPEATABLEREAD|SERIALIZABLE|FASTFIRSTROW)";
+        private static readonly Regex TableHints = new Regex(@"\bWITH\s*\(\s*" + Hint + @"(?:\s*,\s*" + Hint + @")*\s*\)", Opt);
+        private static readonly Regex BareNoLock = new Regex(@"\(\s*NOLOCK\s*\)", Opt);
+        private static readonly Regex Dbo = new Regex(@"(?<![\w\]])(?:\[dbo\]|dbo)\.", Opt);
+        private static readonly Regex Top = new Regex(@"\bSELECT(\s+DISTINCT)?\s+TOP\s*(?:\(\s*([^)]+?)\s*\)|(\d+|@\w+))", Opt);
+        private static readonly Regex ScopeIdentity = new Regex(@"\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\b", Opt);
+        private static readonly Regex RowCount = new Regex(@"@@ROWCOUNT\b", Opt);
+        private static readonly Regex DatePartFunc = new Regex(@"\b(DATEADD|DATEDIFF|DATEPART|DATENAME)\s*\(\s*(\w+)\s*,", Opt);
+        private static readonly Regex ConcatAfterLiteral = new Regex(Mark + @"(\d+)" + Mark + @"\s*\+", Opt);
+        private static readonly Regex ConcatBeforeLiteral = new Regex(@"\+\s*" + Mark + @"(\d+)" + Mark, Opt);
+        private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
+        private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
+        private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
+        private static readonly Regex CharType = new Regex(@"\b(N?VARCHAR|N?CHAR|N?TEXT)\b(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt);
+        private static readonly Regex Clustered = new Regex(@"\b(?:NON)?CLUSTERED\b", Opt);
+        private static readonly Regex OnPrimary = new Regex(@"\b(?:ON|TEXTIMAGE_ON)\s+\[?PRIMARY\]?", Opt);
+
+        /// <summary>Translates one T-SQL batch (one or more statements) into SQLite SQL.</summary>
+        public static string Translate(string sql)
+        {
+            if (string.IsNullOrEmpty(sql)) return sql;
+            var literals = new List<string>();
+            var code = Protect(sql, literals);
+
+            code = TableHints.Replace(code, "");
+            code = BareNoLock.Replace(code, "");
+            code = Dbo.Replace(code, "");
+            code = ScopeIdentity.Replace(code, "last_insert_rowid()");
+            code = RowCount.Replace(code, "changes()");
+            code = DatePartFunc.Replace(code, m => m.Groups[1].Value + "('" + m.Groups[2].Value.ToLowerInvariant() + "',");
+            code = ConcatAfterLiteral.Replace(code, m => Mark + m.Groups[1].Value + Mark + " ||");
+            code = ConcatBeforeLiteral.Replace(code, m => "|| " + Mark + m.Groups[1].Value + Mark);
+            code = Truncate.Replace(code, "DELETE FROM");
+            code = MoveTop(code);
+            if (CreateTable.IsMatch(code))
+            {
+                code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");
+                code = CharType.Replace(code, m => m.Value + " COLLATE NOCASE");
+                code = Clustered.Replace(code, "");
+                code = OnPrimary.Replace(code, "");
+            }
+            return Restore(code, literals);
+        }
+
+        /// <summary>
+        /// Replaces string literals by numbered marks (so no rule touches their text), drops comments
+        /// and the N prefix of unicode literals.
+        /// </summary>
+        internal static string Protect(string sql, List<string> literals)
+        {
+            var sb = new StringBuilder(sql.Length);
+            int i = 0;
+            while (i < sql.Length)
+            {
+                char c = sql[i];
+                if (c == '\'')
+                {
+                    int j = i + 1;
+                    while (j < sql.Length)
+                    {
+                        if (sql[j] == '\'')
+                        {
+                            if (j + 1 < sql.Length && sql[j + 1] == '\'') { j += 2; continue; }
+                            break;
+                        }
+                        j++;
+                    }
+                    literals.Add(sql.Substring(i, Math.Min(j + 1, sql.Length) - i));
+                    // N'..': the prefix goes
+                    if (sb.Length > 0 && (sb[sb.Length - 1] == 'N' || sb[sb.Length - 1] == 'n')
+                        && (sb.Length == 1 || !IsIdentChar(sb[sb.Length - 2])))
+                        sb.Length--;
+                    sb.Append(Mark).Append(literals.Count - 1).Append(Mark);
+                    i = j + 1;
+                }
+                else if (c == '-' && i + 1 < sql.Length && sql[i + 1] == '-')
+                {
+                    while (i < sql.Length && sql[i] != '\n') i++;
+                }
+                else if (c == '/' && i + 1 < sql.Length && sql[i + 1] == '*')
+                {
+                    int end = sql.IndexOf("*/", i + 2, StringComparison.Ordinal);
+                    i = end < 0 ? sql.Length : end + 2;
+                    sb.Append(' ');
+                }
+                else if (c == '[')
+                {
+                    int end = sql.IndexOf(']', i);
+                    if (end < 0) end = sql.Length - 1;
+                    sb.Append(sql, i, end - i + 1);
+                    i = end + 1;
+                }
+                else
+                {
+                    sb.Append(c);
+                    i++;
+                }
+            }
+            return sb.ToString();
+        }
+
+        internal static string Restore(string code, List<string> literals)
+        {
+            return Regex.Replace(code, Mark + @"(\d+)" + Mark, m => literals[int.Parse(m.Groups[1].Value)]);
+        }
+
+        private static bool IsIdentChar(char c) => char.IsLetterOrDigit(c) || c == '_' || c == '@' || c == '#' || c == ']';
+
+        /// <summary>SELECT TOP n … becomes SELECT … LIMIT n, the LIMIT placed at the end of that (sub)query.</summary>
+        private static string MoveTop(string code)
+        {
+            while (true)
+            {
+                var m = Top.Match(code);
+                if (!m.Success) return code;
+                var count = m.Groups[2].Success ? m.Groups[2].Value : m.Groups[3].Value;
+                var head = "SELECT" + m.Groups[1].Value;
+                int end = EndOfQuery(code, m.Index + m.Length);
+                code = code.Substring(0, m.Index) + head + code.Substring(m.Index + m.Length, end - (m.Index + m.Length))
+                       + " LIMIT " + count + code.Substring(end);
+            }
+        }
+
+        /// <summary>Position where the query starting before <paramref name="start"/> ends: the closing
+        /// parenthesis of its enclosing expression, a semicolon or a following statement at the same depth.</summary>
+        private static int EndOfQuery(string code, int start)
+        {
+            int depth = 0, cases = 0;
+            for (int i = start; i < code.Length; i++)
+            {
+                char c = code[i];
+                bool wordStart = i == 0 || !IsIdentChar(code[i - 1]);
+                if (depth == 0 && wordStart && IsWord(code, i, "CASE")) { cases++; continue; }
+                if (depth == 0 && wordStart && cases > 0 && IsWord(code, i, "END")) { cases--; i += 2; continue; }
+                if (c == '(') depth++;
+                else if (c == ')')
+                {
+                    if (depth == 0) return i;
+                    depth--;
+                }
+                else if (c == ';' && depth == 0) return i;
+                else if (depth == 0 && (i == 0 || !IsIdentChar(code[i - 1])) && StartsStatement(code, i)) return i;
+            }
+            return code.Length;
+        }
+
+        private static readonly string[] StatementWords = { "INSERT", "UPDATE", "DELETE", "IF", "ELSE", "END", "BEGIN", "UNION", "EXCEPT", "INTERSECT" };
+
+        internal static bool StartsStatement(string code, int i)
+        {
+            foreach (var w in StatementWords)
+                if (IsWord(code, i, w)) return true;
+            return false;
+        }
+
+        internal static bool IsWord(string code, int i, string w)
+        {
+            return i + w.Length <= code.Length && string.Compare(code, i, w, 0, w.Length, StringComparison.OrdinalIgnoreCase) == 0
+                   && (i + w.Length == code.Length || !IsIdentChar(code[i + w.Length]));
+        }
+    }
+}
