@@ -111,7 +111,7 @@ namespace belnetor.Shared.Data
         /// </summary>
         private static SqlBuilderCache _cache = new SqlBuilderCache();
 
-        public static string GetSqlInsertString(object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false)
+        public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false)
         {
             if (cache)
             {
@@ -297,7 +297,7 @@ namespace belnetor.Shared.Data
                 return GetSqlSaveString(entity, tableName, clause, addProperties, ignoreProperties, cache);
             }
         }
-        public static string GetSqlUpsertString(object entity, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false)
+        public static string GetSqlUpsertString(this object entity, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false)
         {
             if (cache)
             {
@@ -324,7 +324,7 @@ namespace belnetor.Shared.Data
 
             return querySql;
         }
-        public static string GetSqlInsertIfNotExistsString(object entity, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false)
+        public static string GetSqlInsertIfNotExistsString(this object entity, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false)
         {
             if (cache)
             {
@@ -374,7 +374,7 @@ namespace belnetor.Shared.Data
         /// Entity properties, the extra name/value pairs and the user-defined fields go into a
         /// single parameter set; a later Add under an existing name replaces the earlier value.
         /// </summary>
-        public static DynamicParameters GetDynamicParameters(object entity, Dictionary<string, object> nameValueParams = null)
+        public static DynamicParameters GetDynamicParameters(this object entity, Dictionary<string, object> nameValueParams = null)
         {
             var parms = new Dapper.DynamicParameters(entity);
             if (nameValueParams != null)

@@ -1,6 +1,6 @@
 using System;
 
-namespace belnetor.Waage
+namespace belnetor.Waage.Core
 {
     /// <summary>
     /// Without an AttributeUsage, it may be placed on any target, only once per target, and is

@@ -1,4 +1,4 @@
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 public enum CommunicationType
 {
@@ -6,5 +6,6 @@ public enum CommunicationType
     /// TCPIP is 0 and RS232 is 1 by declaration order.
     /// </summary>
     TCPIP,
-    RS232
+    RS232,
+    One
 }

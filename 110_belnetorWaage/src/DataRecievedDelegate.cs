@@ -1,4 +1,4 @@
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Signature for handlers that get reply text from the TCP helpers.

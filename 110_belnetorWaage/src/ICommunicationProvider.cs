@@ -1,4 +1,4 @@
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Contract that each scale driver implements; Create must be called with the connection string

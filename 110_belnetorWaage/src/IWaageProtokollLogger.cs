@@ -1,4 +1,4 @@
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Stores weighings and finds them again by their protocol id or reference weight id.

@@ -1,4 +1,4 @@
-namespace  belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Handlers may set Cancel on the arguments.

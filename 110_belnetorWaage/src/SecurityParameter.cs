@@ -1,4 +1,4 @@
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 public static class SecurityParameter
 {

@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Opens a new TCP connection for every command, so no connection state is kept between calls.

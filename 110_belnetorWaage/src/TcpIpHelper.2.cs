@@ -5,7 +5,7 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 
-namespace  belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Async variant; the connect attempt is bounded by the connection's Timeout, or by 10000 ms when

@@ -1,9 +1,8 @@
 using System;
 using System.Threading;
 using belnetor.Data;
-using belnetor.Resources;
 
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// One configured scale: it passes commands to its communication provider and logs each weighing

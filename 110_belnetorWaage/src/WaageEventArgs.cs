@@ -1,6 +1,6 @@
 using System;
 
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 public class WaageEventArgs : EventArgs
 {

@@ -2,9 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using belnetor.Data;
-using belnetor.Resources;
 
-namespace belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 public class WaageProviderFactory
 {

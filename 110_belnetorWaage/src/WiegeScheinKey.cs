@@ -1,4 +1,4 @@
-namespace  belnetor.Waage;
+namespace belnetor.Waage.Core;
 
 /// <summary>
 /// Identifies which weighing slip to print, with its report, printer and label count.

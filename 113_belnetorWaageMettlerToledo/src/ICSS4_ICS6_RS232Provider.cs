@@ -68,7 +68,7 @@ namespace belnetor.Waage.MettlerToledo
                 if (reply.StartsWith("AMR A"))
                 {
                     //AMR A 0 ; 0 ; 1 ; 1 ; 0 ; 0 ; ; kg ; ; kg ; 03.03.2015 ; 14:42:57;
-                    var parts = request.Replace("AMR A\r\n", "").Split(';');
+                    var parts = reply.Replace("AMR A\r\n", "").Split(';');
                     var result = new WaageReply() { Reply = reply, Request = request, MessageType = MessageType.Result }; ;
                     var waagereply = new GewichtLesenReply();
                     int waegungIdent;
@@ -80,6 +80,7 @@ namespace belnetor.Waage.MettlerToledo
                     waagereply.Taragewicht = GetFirstNumber(parts[7]);
                     waagereply.Bruttogewicht = waagereply.Nettogewicht + waagereply.Taragewicht;
                     result.GewichtLesenReply = waagereply;
+                    return result;
                 }
                 return CreateReplyFromException(request, new Exception(Properties.Resources.ErrUnknownResponse));
             }

@@ -128,9 +128,8 @@ namespace belnetor.Waage.Rhewa
 			{
                 string retString = "";
                 int i = 0;
-                // Sends the command up to 10 times while the parser returns null, meaning a reply
-                // it neither rejects nor reads as weights. After the tenth null the loop ends and
-                // the reply is turned into an error.
+                // Sends the command up to 10 times while the parser returns null. After the tenth
+                // null the loop ends and the reply is turned into an error.
                 while (reply == null)
                 {
                     i++;

@@ -45,7 +45,8 @@ namespace belnetor.Waage.Rhewa
             {
                 return CreateReplyFromException(request, ex);
             }
-            return null;
+            // a reply to a command that reads no weight, without an error ending
+            return new WaageReply { MessageType = MessageType.OK, Request = request, Reply = commReply };
         }
 
         private static decimal GetVal(string input, string prm)

@@ -47,7 +47,7 @@ namespace belnetor.Data.Sync
                 {
                     // Errors are stored as one newline-joined string and split back into a list
                     // here; UpdateErrors joins them again the same way.
-                    table.Errors.AddRange(table.Error.Split(Environment.NewLine, StringSplitOptions.None));
+                    table.Errors.AddRange(table.Error.Split(new[] { Environment.NewLine }, StringSplitOptions.None));
                 }
 
                 // Columns are loaded once for the whole app and matched to tables by name in

@@ -4,7 +4,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next {
 
-    [XamlFilePath("App.xaml")]
     public partial class App : Xamarin.Forms.Application {
 
         // <DataTemplate x:Key="mdetemplate">

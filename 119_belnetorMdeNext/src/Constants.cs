@@ -10,7 +10,9 @@ namespace belnetor.Mde.Next
 		/// </summary>
 		public static MdePositionsType[] PosTypesArtVe { get; } = new MdePositionsType[] {  MdePositionsType.Artikelbeleg, MdePositionsType.Ausschuss, MdePositionsType.Faulstapel, MdePositionsType.ZusaetzlicheArbeitszeit, MdePositionsType.Maschinenlos, MdePositionsType.Nacharbeit, MdePositionsType.Tuchentnahme, MdePositionsType.Zuschnitt };
 		public static MdePositionsType[] PosTypesArtVeInv { get; } = new MdePositionsType[] { MdePositionsType.ArtVerInvent };
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls PosTypesSetZiellagerplatz
 		public static MdePositionsType[] PosTypesSetZiellagerplatz { get; } = new MdePositionsType[] { MdePositionsType.SetZiellagerplatz };
+#endif
 		public static MdePositionsType[] PosTypesNoSelection { get; } = new MdePositionsType[] { MdePositionsType.NoSelection };
 
 		/// <summary>

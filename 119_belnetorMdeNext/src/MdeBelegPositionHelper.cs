@@ -83,7 +83,7 @@ namespace belnetor.Mde.Next
         /// Copies descriptions 2 to 7 from the response; blank values keep the current text, and
         /// with refreshSollPosition the target position gets the same values.
         /// </summary>
-        public static void RefreshBezeichnungByRequest(MdeBelegartenEventRequest response, MdeBelegPosition  mdeBelegPosition, bool refreshSollPosition)
+        public static void RefreshBezeichnungByRequest(MdeBelegartenEventRequest response, MdeBelegPosition  mdeBelegPosition, bool refreshSollPosition = false)
         {
             if (response == null)
                 return;

@@ -20,10 +20,10 @@ namespace belnetor.Mde.Next.Data
         /// Paged search by article number, matchcode or barcode. A blank search term is handed to
         /// GetAll, so the filtered path below always has a term.
         /// </summary>
-        public static belnetor.MdeNext.Data.SearchResult<ArtikelItem> Search(System.Data.IDbConnection conn,
+        public static SearchResult<ArtikelItem> Search(System.Data.IDbConnection conn,
                                                                            System.Data.IDbTransaction trans,
                                                                            short manId,
-                                                                           belnetor.MdeNext.Data.SearchParameters input)
+                                                                           SearchParameters input)
         {
             // DatabaseState must be initialised before its HasEttiketierung and HasRvb flags are
             // read to shape the joins.
@@ -243,7 +243,7 @@ namespace belnetor.Mde.Next.Data
         /// Get.
         /// </summary>
         public static IEnumerable<ArtikelItem> Get(System.Data.IDbConnection conn, System.Data.IDbTransaction trans,
-                                                 short manId, string[] artikeln)
+                                                 short manId, params string[] artikeln)
         {
             var prms = new Dictionary<string, object>
             {
@@ -259,8 +259,8 @@ namespace belnetor.Mde.Next.Data
         /// Unfiltered paged listing of all articles for the Mandant. Page and PageSize default to 1
         /// and 200.
         /// </summary>
-        public static belnetor.MdeNext.Data.SearchResult<ArtikelItem> GetAll(System.Data.IDbConnection conn, System.Data.IDbTransaction trans,
-                                                                 short manId, belnetor.MdeNext.Data.SearchParameters input)
+        public static SearchResult<ArtikelItem> GetAll(System.Data.IDbConnection conn, System.Data.IDbTransaction trans,
+                                                                 short manId, SearchParameters input)
         {
             DatabaseState.Init(conn);
 
@@ -303,7 +303,7 @@ namespace belnetor.Mde.Next.Data
                                                                    input.PageSize
                                                                },trans);
 
-            var result = new belnetor.MdeNext.Data.SearchResult<ArtikelItem>
+            var result = new SearchResult<ArtikelItem>
             {
                 Page = input.Page,
                 PageSize = input.PageSize,

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using belnetor.Extensions.Data;
-using belnetor.Extensions.DataSync.Models;
 
 namespace belnetor.Mde.Next.Data
 {

@@ -30,7 +30,7 @@ namespace belnetor.Mde.Next.Data
 
             // MySQL has no top, isnull or table hints, so the statement is rewritten to limit 1
             // and ifnull.
-            if (conn.DBEngine() == DatabaseEngine.mysql)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
             {
                 sql = sql.Replace("select top 1", "select");
                 sql = sql.Replace("isnull(", "ifnull(");

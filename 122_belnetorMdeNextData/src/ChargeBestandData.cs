@@ -66,7 +66,7 @@ namespace belnetor.Mde.Next.Data
         /// returns a row, with a null sum.
         /// </summary>
         public static IEnumerable<ChargeBestandItem> GetChargeBestand(IDbConnection conn, IDbTransaction trans,
-            short mandant, int platzId, string artikel, int auspraegungId, string[] chargen)
+            short mandant, int platzId, string artikel, int auspraegungId, params string[] chargen)
         {
             var tsql = @"select c.Mandant, c.Artikel, b.AuspraegungID, c.Charge, c.Verfallsdatum";
             if (platzId != 0)

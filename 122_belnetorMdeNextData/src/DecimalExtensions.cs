@@ -34,7 +34,7 @@ namespace belnetor.Mde.Next.Data
         /// Like ToMdeDecimal but without dropping earlier separators, so "1.234,5" fails under
         /// NumberStyles.Number and returns null.
         /// </summary>
-        public static decimal? FormatMengeCurrentCulture(string menge)
+        public static decimal? FormatMengeCurrentCulture(this string menge)
         {
             var ds = CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator;
             if (string.IsNullOrWhiteSpace(menge))

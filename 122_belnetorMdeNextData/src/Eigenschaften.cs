@@ -123,7 +123,11 @@ namespace belnetor.Mde.Next.Data
         NichtVerarbeitet = 1,
         Verarbeitet = 2,
         Error = 3,
-        NotUploaded = 4
+        NotUploaded = 4,
+        // names the app uses for the same states
+        NotSet = Unknown,
+        Neu = NichtVerarbeitet,
+        Fehler = Error
     }
 
     /// <summary>
@@ -138,7 +142,25 @@ namespace belnetor.Mde.Next.Data
         Scaned = 0x1,
         SollRest = 0x2,
         Lagerbestand = 0x4,
-        ArtikelConfig = 0x8
+        ArtikelConfig = 0x8,
+        // Belegart bit: no batch suggestion when the one batch in stock is the same
+        DontSuggestSameCharge = 0x10,
+        // suggestion source: quantity of the production order
+        FA_Menge = 0x20,
+        // names the app uses for the same modes and suggestion sources
+        Unset = None,
+        Manuell = None,
+        SuggestedMaxMenge = MaxMengeMdeBelegart,
+        Mengenwert = MaxMengeMdeBelegart,
+        ScanedMenge = Scaned,
+        Scann = Scaned,
+        SollRestMenge = SollRest,
+        Restmenge = SollRest,
+        SuggestedLagerbestandKomm = Lagerbestand,
+        Platzbestand = Lagerbestand,
+        SuggestedArtikelConfigKomm = ArtikelConfig,
+        MengeArtikeliste = ArtikelConfig,
+        Artikel = ArtikelConfig
     }
     public enum RestlaufzeitMode
     {
@@ -156,21 +178,37 @@ namespace belnetor.Mde.Next.Data
         Lagerplatz = 0,
         VeNummer = 1,
         Menge = 2,
-        Colli = 3
+        Colli = 3,
+        Artikel = 4,
+        // names the app uses for the same fields
+        LagerplatzExtra = Lagerplatz,
+        VENummer = VeNummer,
+        Artikelnummer = Artikel,
+        ArtikelnummerEANGTIN = Artikel
     }
 
     public enum SollBelegSperrMode : short
     {
         None,
         Beleg,
-        Position
+        Position,
+        ModeBeleg = Beleg,
+        ModePosition = Position
     }
 
     public enum SollBelegUpdateMode
     {
         None,
         Save,
-        SaveAndDone
+        SaveAndDone,
+        // the user cancelled the save: never sent to the server
+        Cancelled = -1,
+        // names the app uses for the same modes
+        NoUpdate = None,
+        Update = Save,
+        Auto = Save,
+        SaveAndGo = SaveAndDone,
+        Abort = Cancelled
     }
 
     public enum ValidationMessageType
@@ -179,7 +217,22 @@ namespace belnetor.Mde.Next.Data
         Confirmation,
         Error,
         Info,
-        Success
+        Success,
+        // the check passed (the server's validators answer Ok)
+        Ok,
+        Hint,
+        Cancel,
+        // names the app's validators, workflow steps and server events use
+        None = Ok,
+        Valid = Ok,
+        SUCCESS = Ok,
+        Confirm = Confirmation,
+        Ask = Confirmation,
+        Question = Confirmation,
+        ERROR = Error,
+        Information = Info,
+        Warning = Info,
+        WARNING = Info
     }
 
 
@@ -188,6 +241,13 @@ namespace belnetor.Mde.Next.Data
         Default,
         AutoSaveIfRequired,
         OnlineKommissionierung,
+        // the target document is fulfilled by this save
+        FullfilledSollbeleg,
+        // names the app uses: saved by the user, saved on reaching the position limit, end of
+        // online picking
+        Saving = Default,
+        NewPosition = AutoSaveIfRequired,
+        KommVerbundEnde = OnlineKommissionierung,
     }
 
 
@@ -207,6 +267,17 @@ namespace belnetor.Mde.Next.Data
         Unbeprobt = 2,
         Freigegeben = 3,
         Sonderfreigabe = 4,
+        // names the app uses for the same states of batches
+        NotAssigned = Unbekannt,
+        Locked = Gesperrt,
+        Sample = Unbeprobt,
+        Free = Freigegeben,
+        Shop = Sonderfreigabe,
+        // names of the same numbers for pallets and serial numbers
+        Undefiniert = Unbekannt,
+        Fehlerhaft = Unbeprobt,
+        Geprueft = Freigegeben,
+        Retoure = Sonderfreigabe,
     }
 
 
@@ -215,7 +286,11 @@ namespace belnetor.Mde.Next.Data
         Default = 0,
         RequiredWarning = 1,
         RequiredError = 2,
-        AutoSubmit = 3
+        AutoSubmit = 3,
+        // names the app uses for the same modes
+        RequiredForOnCommitKopfaktion = RequiredWarning,
+        RequiredForBuchungAndOnCommitKopfaktion = RequiredError,
+        AutoCreateNve = AutoSubmit
     }
 
     /// <summary>
@@ -247,7 +322,15 @@ namespace belnetor.Mde.Next.Data
         SollPosByMdePosStuecklisteOnStartEnd = 4,
         SollPosByRessListeOnStartEnd = 5,
         SollPosByEveryArticleOnStartEnd = 6,
-        SollPosManuelStartEnd = 7
+        SollPosManuelStartEnd = 7,
+        OnlineMitSollBeleg = 8,
+        OnlineMitSollBelegAuswahl = 9,
+        // names the app uses for the same modes
+        Disabled = None,
+        NonOnline = None,
+        // started by hand, no virtual target document at the start
+        StartWithoutVirtuellbeleg = SollPosManuelStartEnd,
+        Zieht = SollPosManuelStartEnd
     }
 
 
@@ -295,6 +378,9 @@ namespace belnetor.Mde.Next.Data
         Automatisch = 0,
         Lieferung = 1,
         Ruecklieferung = 2,
+        // names the app uses: taken over from the device / given back against the document
+        MDE = Lieferung,
+        Beleg = Ruecklieferung,
     }
 
 
@@ -319,7 +405,9 @@ namespace belnetor.Mde.Next.Data
     {
         Nie,
         Question,
-        Force
+        Force,
+        Deactivated = Nie,
+        Confirmation = Question
     }
 
 
@@ -327,7 +415,15 @@ namespace belnetor.Mde.Next.Data
     {
         None = 0,
         MultiBelegart = 1,
-        MultiBeleg = 2
+        MultiBeleg = 2,
+        // names the builders use: one document only; next document without taking over the
+        // previous one; next document taking over the previous recipient / order
+        Aus = None,
+        SingleBeleg = None,
+        KeinBelegUebernehmen = MultiBelegart,
+        Automatisch = MultiBeleg,
+        KeepFertigungsauftrag = MultiBeleg,
+        NurLetzterBeleglager = MultiBeleg
     }
 
 
@@ -348,7 +444,15 @@ namespace belnetor.Mde.Next.Data
         Default = 1,
         EmpfaengerArtikelnummer = 2,
         SubmitMenge = 4,
-        Manual = 8
+        Manual = 8,
+        // names the app uses: header, recipient entry, position entry, manual capture
+        Kopf = Default,
+        BelegKopf = Default,
+        Eingabe = EmpfaengerArtikelnummer,
+        Position = SubmitMenge,
+        PositionFuellen = SubmitMenge,
+        PositionsEingabe = SubmitMenge,
+        ManuelleErfassung = Manual
     } 
 
     public enum BelegBereich : short
@@ -358,6 +462,9 @@ namespace belnetor.Mde.Next.Data
         Lager = 3,
         Produktion = 4,
         Ettiketierung = 5,
+        Etikettierung = Ettiketierung,
+        Einkauf = EK,
+        Verkauf = VK,
         Sonderbelege = 6,
         QS = 7,
         BDE = 8,
@@ -369,7 +476,12 @@ namespace belnetor.Mde.Next.Data
         Belegart = 0,
         Lagerplatz = 1,
         KommissionierungEnde = 2,
-        VerbundEnde = 3
+        VerbundEnde = 3,
+        // names the app uses for the same kinds
+        MdeBelegart = Belegart,
+        User = Belegart,
+        VeFavoritenKommissionierung = KommissionierungEnde,
+        VeFavoritenEinlagerung = VerbundEnde
     }
 
 
@@ -378,6 +490,12 @@ namespace belnetor.Mde.Next.Data
         None = 0,
         LastPositionArtikelSame = 1,
         LastPositionArtikelAny = 2,
+        // names the app uses for the same modes
+        AUS = None,
+        ARTICLE = LastPositionArtikelSame,
+        LastPosition = LastPositionArtikelSame,
+        LASTPOSITION = LastPositionArtikelAny,
+        LastBeleg = LastPositionArtikelAny,
     }
 
     /// <summary>
@@ -405,6 +523,24 @@ namespace belnetor.Mde.Next.Data
         InventurLeerLagerplatz = 2001,
 
         OnlineProduktionStart = 3001,
-        OnlineProduktionEnde = 3002
+        OnlineProduktionEnde = 3002,
+
+        VerbundPosition = 1004,
+
+        // names the app uses for the same kinds
+        Daten = Artikel,
+        Normal = Artikel,
+        Begin = Palette,
+        Start = KommissionierungStart,
+        Kommissionierposition = KommissionierungEnde,
+        KommissionierPosition = KommissionierungEnde,
+        PosVbEnde = VerbundEnde,
+        Einlagerposition = VerbundEnde,
+        InventurLerrLagerplatz = InventurLeerLagerplatz,
+        ZIELPLATZ = InventurLeerLagerplatz,
+        Inventur = InventurLeerLagerplatz,
+        OnlineProduktionKopf = OnlineProduktionStart,
+        BelAufN = OnlineProduktionStart,
+        OnlineProduktionEnd = OnlineProduktionEnde
     }
 }

@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Utilities;
 using Dapper;
 using System.Collections.Generic;
 using System.Data;

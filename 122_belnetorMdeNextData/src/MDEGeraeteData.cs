@@ -1,6 +1,5 @@
 using System.Data;
 using belnetor.Extensions.Data;
-using belnetor.Extensions.Entity;
 using Dapper;
 
 namespace belnetor.Mde.Next.Data {

@@ -60,7 +60,7 @@ namespace belnetor.Mde.Next.Data {
                 "order by " + GetSortierung(conn, trans, manId, mdeBelegkennzeichen); // Sortierung = 10101
 
       // Konvertiere für MySQL
-      if (conn.DBEngine() == DatabaseEngine.MySql) {
+      if (conn.DBEngine() == DatabaseEngine.Sqlite) {
         // MySQL has no isnull or table hints, so the SQL Server syntax is rewritten before
         // running.
         sql = sql.Replace("isnull(", "ifnull(");
@@ -101,7 +101,7 @@ namespace belnetor.Mde.Next.Data {
                 "  and (e.Bereich = '*' or e.Bereich like @Bereich) order by e.Mandant desc, e.Bereich desc";
 
       // Konvertiere für MySQL
-      if (conn.DBEngine() == DatabaseEngine.MySql) {
+      if (conn.DBEngine() == DatabaseEngine.Sqlite) {
         sql = sql.Replace("select top 1", "select");
         sql = sql.Replace("isnull(", "ifnull(");
         sql = sql.Replace("with (readuncommitted)", "");

@@ -69,6 +69,28 @@ namespace belnetor.Mde.Next.Data
             return GetProperty<T>(propId, default);
         }
 
+        /// <summary>
+        /// Property ids (see Eigenschaften) under the names the production time recording reads.
+        /// </summary>
+        public static class Properties
+        {
+            public const int MengeReadOnly = global::belnetor.Mde.Next.Data.Eigenschaften.IstZeiterfassungMengeGesperrt;
+            public const int GutMengeReadOnly = global::belnetor.Mde.Next.Data.Eigenschaften.IstZeiterfassungGutmengeGesperrt;
+            public const int DurationreadOnly = global::belnetor.Mde.Next.Data.Eigenschaften.IstZeiterfassungGesamtzeitGesperrt;
+            public const int StartreadOnly = global::belnetor.Mde.Next.Data.Eigenschaften.IstZeiterfassungZeitStartGesperrt;
+            public const int EndreadOnly = global::belnetor.Mde.Next.Data.Eigenschaften.IstZeiterfassungZeitEndeGesperrt;
+            public const int ShowMitarbeiterWorkflow = global::belnetor.Mde.Next.Data.Eigenschaften.IstPPSZeitErfassungMitarbeiterBeibehalten;
+            public const int AutomatischeEingabe = global::belnetor.Mde.Next.Data.Eigenschaften.IstPositionAutoInit;
+        }
+
+        /// <summary>
+        /// Values of SollChargenModus; 0 shows no target batches.
+        /// </summary>
+        public enum SollChargenModi : short
+        {
+            Keine = 0
+        }
+
         [Key]
         public string Kennzeichen { get; set; }
         public string Bezeichnung { get; set; }

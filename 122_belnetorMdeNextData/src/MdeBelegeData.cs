@@ -402,10 +402,10 @@ namespace belnetor.Mde.Next.Data
 
             var table = bag.SollbelegView;
             // MySQL has no ISNULL with two arguments, so IFNULL is used there.
-            var standortFilter = conn.DBEngine() == DatabaseEngine.MySQL ? " and IFNULL(Standort, '') = @standort" : " and ISNULL(Standort, '') = @standort";
+            var standortFilter = conn.DBEngine() == DatabaseEngine.Sqlite ? " and IFNULL(Standort, '') = @standort" : " and ISNULL(Standort, '') = @standort";
 
             // On MySQL the built-in query replaces the view configured for the document type.
-            if (conn.DBEngine() == DatabaseEngine.MySQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 table = "(" + defaultIVBelegeSqlite + ") v";
             // Checked after the MySQL override, which always supplies a source.
             if (string.IsNullOrWhiteSpace(table))
@@ -428,10 +428,10 @@ namespace belnetor.Mde.Next.Data
 
             var table = bag.SollbelegView;
             // Same override as for inventory documents: on MySQL the built-in query is used.
-            if (conn.DBEngine() == DatabaseEngine.MySQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 table = "(" + defaultSollBelegQuerySqlite + ") v";
 
-            var standortFilter = conn.DBEngine() == DatabaseEngine.MySQL ? " and IFNULL(Standort, '') = @standort" : " and ISNULL(Standort, '') = @standort";
+            var standortFilter = conn.DBEngine() == DatabaseEngine.Sqlite ? " and IFNULL(Standort, '') = @standort" : " and ISNULL(Standort, '') = @standort";
 
             if (string.IsNullOrWhiteSpace(table))
                 throw new ArgumentException("MdeBelegart: '" + mdeBelegkennzeichen + "'. Kein Sollbelege Datenherkunft definiert.");
@@ -468,7 +468,7 @@ namespace belnetor.Mde.Next.Data
                 $" and MdeErfasser = @user order by MdeBelID desc";
 
             // MySQL has no TOP, so the same limit is written as LIMIT.
-            if (conn.DBEngine() == DatabaseEngine.MySQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
             {
                 syntax = syntax.Replace("select top 20", "select");
                 syntax += " limit 20";
@@ -487,7 +487,7 @@ namespace belnetor.Mde.Next.Data
             string sql = "select MdeBelPosID, InBearbeitung, SperrStatus, MengeVerarbeitet, BearbeitetVon from abaMdeBelegePositionen with (readuncommitted)" +
                     " where Mandant = @Mandant and SessionId = @SessionID and MachineID = @MachineID and MdeBelID = @MdeBelID";
 
-            if (conn.DBEngine() == DatabaseEngine.MySQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 sql = sql.Replace("with (readuncommitted)", "");
 
             var query = conn.Query<MdeBelegPosition>(sql, new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
@@ -502,7 +502,7 @@ namespace belnetor.Mde.Next.Data
                         "  and (e.Bereich = '*' or e.Bereich like @bereich" +
                         ") order by e.Mandant desc, e.Bereich desc";
 
-            if (conn.DBEngine() == DatabaseEngine.MySQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
             {
                 syntax = syntax.Replace("select top 1", "select");
                 syntax = syntax.Replace("isnull(", "ifnull(");

@@ -17,7 +17,7 @@ namespace belnetor.Mde.Next.Data {
       // The dirty-read table hint is SQL Server syntax and is removed below for MySQL.
       var sql = "select * from " + TableBelegePositionenReferenzChAnalysen + " with (readuncommitted) where " + _clause;
 
-      if (conn.DBEngine() == DatabaseEngine.MySql)
+      if (conn.DBEngine() == DatabaseEngine.Sqlite)
         sql = sql.Replace("with (readuncommitted)", "");
 
       var query = conn.Query<MdeBelegPositionReferenzChAnalyse>(sql, new { Mandant = manId, SessionID = sessionId, MachineID = machineId, MdeBelID = mdeBelId }, trans);

@@ -16,7 +16,7 @@ namespace belnetor.Mde.Next.Data {
       short manId, int sessionId, string machineId, long mdeBelId) {
       var sql = "select * from " + TableBelegePositionenReferenzCh + " with (readuncommitted) where " + _clause;
 
-      if (conn.DBEngine() == DatabaseEngine.MySql) {
+      if (conn.DBEngine() == DatabaseEngine.Sqlite) {
         sql = sql.Replace("with (readuncommitted)", "");
       }
 

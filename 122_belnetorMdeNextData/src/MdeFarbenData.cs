@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Data;
 using belnetor.Extensions.Data;
-using belnetor.Extensions.Entity;
 using Dapper;
 
 namespace belnetor.Mde.Next.Data {
@@ -14,7 +13,7 @@ namespace belnetor.Mde.Next.Data {
       var sql = $"select * from abaMdeFarben where isnull(FarbeIdHex, '') != ''";
 
       // MySQL kennt nicht isnull sondern IFNULL
-      if (conn.DBEngine() == DatabaseEngine.MySql) {
+      if (conn.DBEngine() == DatabaseEngine.Sqlite) {
         // MySQL spells the null replacement ifnull.
         sql = sql.Replace("isnull(", "ifnull(");
       }

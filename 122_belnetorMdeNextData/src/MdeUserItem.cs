@@ -1,6 +1,5 @@
 using belnetor.Extensions.Data;
 using System.Collections.Generic;
-using belnetor.Mde.Next.Data.Helper;
 using belnetor.Extensions.Http;
 using System.Net.Http;
 using Newtonsoft.Json;

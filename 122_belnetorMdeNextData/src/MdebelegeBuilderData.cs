@@ -10,7 +10,7 @@ namespace belnetor.Mde.Next.Data {
 
       // On MySQL the Id column is written explicitly from the item; other engines leave Id out of
       // the insert so the database assigns it.
-      if (conn.DBEngine() == DatabaseEngine.MySql) {
+      if (conn.DBEngine() == DatabaseEngine.Sqlite) {
         sql = "insert into abaMdeBelegeBilder (Id, Mandant,MachineID,SessionID,MdeBelID,MdeBelPosID,Bild,BildTyp,BildText) values (@Id, @Mandant,@MachineID,@SessionID,@MdeBelID,@MdeBelPosID,@Bild,@BildTyp,@BildText)";
       }
 

@@ -67,6 +67,41 @@ namespace belnetor.Mde.Next.Data
         }
 
         /// <summary>
+        /// Units of the line's article when it has one; the line's own unit (Mengeneinheit,
+        /// MengeUmrechnung, MengeNKS) then stands for its MengeArt, as it was stored with the line.
+        /// </summary>
+        public MengenCalculator(MdeBelegPosition pos) : this(
+                                                             pos.MengeBasiseinheit, pos.MengeBasisNKS,
+                                                             null, null, null, null, null, null, null, null, null)
+        {
+            if (pos.ArtikelItem != null)
+            {
+                var art = new MengenCalculator(pos.ArtikelItem);
+                MengeLagerMe = art.MengeLagerMe; MengeLagerUmrechnung = art.MengeLagerUmrechnung; MengeLagerNks = art.MengeLagerNks;
+                MengeVkMe = art.MengeVkMe; MengeVkUmrechnung = art.MengeVkUmrechnung; MengeVkNks = art.MengeVkNks;
+                MengeVpMe = art.MengeVpMe; MengeVpUmrechnung = art.MengeVpUmrechnung; MengeVpNks = art.MengeVpNks;
+            }
+            if (string.IsNullOrWhiteSpace(pos.Mengeneinheit))
+                return;
+
+            var umrechnung = pos.MengeUmrechnung.GetValueOrDefault() == decimal.Zero ? decimal.One : pos.MengeUmrechnung.GetValueOrDefault();
+            var nks = pos.MengeNKS.GetValueOrDefault();
+            switch (pos.MengeArt)
+            {
+                case ArtikelMengenart.Lager:
+                    MengeLagerMe = pos.Mengeneinheit; MengeLagerUmrechnung = umrechnung; MengeLagerNks = nks;
+                    break;
+                case ArtikelMengenart.Verkauf:
+                    MengeVkMe = pos.Mengeneinheit; MengeVkUmrechnung = umrechnung; MengeVkNks = nks;
+                    break;
+                case ArtikelMengenart.VerkaufsVerpackung:
+                    // The packaging factor counts in sales units (see GetMengenItem).
+                    MengeVpMe = pos.Mengeneinheit; MengeVpUmrechnung = umrechnung / MengeVkUmrechnung; MengeVkNks = nks;
+                    break;
+            }
+        }
+
+        /// <summary>
         /// Missing factors become 1 and missing decimal places 0, so an article without units
         /// converts one-to-one.
         /// </summary>

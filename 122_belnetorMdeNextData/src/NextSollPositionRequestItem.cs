@@ -32,6 +32,6 @@ namespace belnetor.Mde.Next.Data
         public int MdeBelPosStId { get; set; }
         public string MdeErfasser { get; set; }
         public string MdeKennzeichen { get; set; }
-        public short MultiPosVorschlag { get; set; }
+        public int MultiPosVorschlag { get; set; }
     }
 }

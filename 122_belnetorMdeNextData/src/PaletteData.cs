@@ -116,7 +116,7 @@ namespace belnetor.Mde.Next.Data
             // SQLite has no stored procedures, so there the same six result sets come from the
             // text batch in GetSqliteSelect.
             var ct = CommandType.StoredProcedure;
-            if (conn.DBEngine() == DatabaseEngine.SqLite)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
             {
                 spn = GetSqliteSelect();
                 ct = CommandType.Text;

@@ -18,7 +18,7 @@ namespace belnetor.Mde.Next.Data
                       "where Mandant = @manId and typ = 2 and Schluessel = @artikelnummer " +
                       "and isnull(Schluessel2, '0') = cast(@auspraegungId as varchar(5))";
             // MySQL has no isnull, so the same query is rewritten to ifnull.
-            if (conn.DBEngine() == DatabaseEngine.MySQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 sql = sql.Replace("isnull(", "ifnull(");
 
             return conn.Query<SammelmappeItem>(

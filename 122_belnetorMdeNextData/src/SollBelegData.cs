@@ -120,7 +120,7 @@ namespace belnetor.Mde.Next.Data
         string sql = "select Mandant, SessionId, MachineID, MdeBelID, SperrStatus, InBearbeitung from abaMdeBelege " +
             " where Mandant = @manId and MdeBelegkennzeichen = @mdeBelegkennzeichen and isnull(SperrStatus, 0) != 0 and IstVerarbeitet = 0 and IstBearbeitet = 0 and IstSollbeleg = -1";
         // SQLite has no isnull, so the function name is swapped for its equivalent before running.
-        if (conn.DBEngine()== Extensions.Data.DatabaseEngine.SqlLite)
+        if (conn.DBEngine()== Extensions.Data.DatabaseEngine.Sqlite)
           sql = sql.Replace("isnull(", "ifnull(");
 
         var current = conn.Query<MdeBeleg>(sql, new { manId, mdeBelegkennzeichen }, trans, true);
@@ -237,7 +237,7 @@ namespace belnetor.Mde.Next.Data
 
       // SQLite does not accept the table hint, so it is removed; on SQL Server the dirty read lets
       // status polling avoid waiting on locks held by other transactions.
-      if (conn.DBEngine()== Extensions.Data.DatabaseEngine.SqlLite)
+      if (conn.DBEngine()== Extensions.Data.DatabaseEngine.Sqlite)
         sql = sql.Replace("with (readuncommitted)", "");
 
       var collection = conn.Query<MdeBelegPosition>(sql, new { Mandant = manId, SessionID = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans, true);

@@ -2,7 +2,6 @@ using System;
 using System.Net.Http;
 using Newtonsoft.Json;
 using belnetor.Extensions.Data;
-using belnetor.Mde.Next.Data.Helper;
 
 namespace belnetor.Mde.Next.Data
 {

@@ -1,5 +1,4 @@
 using belnetor.Extensions.Data;
-using belnetor.Mde.Next.Data.Helper;
 using System;
 
 namespace belnetor.Mde.Next.Data

@@ -3,7 +3,6 @@ using System.Net.Http;
 using Newtonsoft.Json;
 using belnetor.Extensions.Http;
 using belnetor.Extensions.Data;
-using belnetor.Mde.Next.Data.Helper;
 
 namespace belnetor.Mde.Next.Data
 {

@@ -44,7 +44,7 @@ namespace belnetor.Mde.Next.Data
         /// </summary>
         public bool AutoSaved { get; private set; }
 
-        public BelegErfasungResultMessage(ValidationMessageType type, string message, bool auto) : base(type, message)
+        public BelegErfasungResultMessage(ValidationMessageType type = ValidationMessageType.NoMessage, string message = null, bool auto = false) : base(type, message)
         {
             this.AutoSaved = auto;
 

@@ -1,5 +1,4 @@
 using belnetor.Extensions.Data;
-using belnetor.Extensions.DataSync.Models;
 
 namespace belnetor.Mde.Next.Data
 {

@@ -77,7 +77,7 @@ namespace belnetor.Extensions.DataSync
                 _requestProvider.ApiCallEnded?.Invoke();
             }
         }
-        public async Task SyncAsync(bool online, IProgress<float> progress, CancellationToken cancellationToken = default)
+        public async Task SyncAsync(bool online, IProgress<float> progress = null, CancellationToken cancellationToken = default)
         {
             await Sync(online, progress, cancellationToken);
             UserDefinedFieldsProvider.ResetCache();

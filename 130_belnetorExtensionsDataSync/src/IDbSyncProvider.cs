@@ -21,7 +21,7 @@ namespace belnetor.Extensions.DataSync
     /// Reports progress as a float and can be cancelled through the token.
     /// </summary>
     Task DownloadDatabase(bool online, IProgress<float> progress, CancellationToken cancellationToken = default(CancellationToken));
-    Task SyncAsync(bool online, IProgress<float> progress, CancellationToken cancellationToken = default);
+    Task SyncAsync(bool online, IProgress<float> progress = null, CancellationToken cancellationToken = default);
     Task<IEnumerable<DataConnection>> GetConnections();
   }
 }

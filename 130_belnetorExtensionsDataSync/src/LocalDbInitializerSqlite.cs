@@ -12,7 +12,7 @@ namespace belnetor.Extensions.DataSync
         public LocalDbInitializerSqlite(Microsoft.Extensions.Logging.ILogger<LocalDbInitializerSqlite> logger)
         {
             _logger = logger;
-            SQLitePCL.raw.SetProvider(new SQLitePCL.SQLite3Provider_e_sqlite3());
+            SQLitePCL.raw.SetProvider(new SQLitePCL.SQLite3Provider_sqlite3());
         }
         public void CreateLocalDbFile(string path, System.Data.IDbConnection sourceConn, SyncRequest request)
         {

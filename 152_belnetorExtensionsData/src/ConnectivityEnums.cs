@@ -10,13 +10,24 @@ namespace belnetor.Extensions.Data
         LongInteger = 4,
         Money = 5,
         None = 0,
-        Text = 10
+        Text = 10,
+        Byte = 2,
+        Memo = 12,
+        // names the app uses for the same types
+        Bool = Boolean,
+        Datum = Date,
+        Short = Integer,
+        SmallInt = Integer,
+        Int = LongInteger,
+        Decimal = Money,
+        String = Text
     }
 
     public enum DatabaseEngine
     {
         SqlServer,
-        Sqlite
+        Sqlite,
+        SQLite = Sqlite
     }
 
 }

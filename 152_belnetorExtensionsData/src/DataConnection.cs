@@ -73,7 +73,7 @@ namespace belnetor.Extensions.Data
 
         #region methods
 
-        public string GetDatabaseFullFilePath(DatabaseEngine engine, bool? onlineMode)
+        public string GetDatabaseFullFilePath(DatabaseEngine engine = DatabaseEngine.Sqlite, bool? onlineMode = null)
         {
             // Null mode adds no suffix; true adds "_online" and false "_offline", e.g.
             // "abc_3_online.db".
@@ -97,7 +97,7 @@ namespace belnetor.Extensions.Data
             throw new NotImplementedException();
         }
 
-        public IDbConnection GetDbConnection(DatabaseEngine engine, bool? onlinemode)
+        public IDbConnection GetDbConnection(DatabaseEngine engine, bool? onlinemode = null)
         {
             if (engine == DatabaseEngine.Sqlite)
                 return new SqliteConnection(ConnectionString(engine, onlinemode));

@@ -97,7 +97,7 @@ namespace belnetor.Extensions.Data
             _cache.Clear();
         }
 
-        public static UserDefinedFieldsCollection GetUserDefinedFields(IDbConnection cnn, IDbTransaction trans, string className)
+        public static UserDefinedFieldsCollection GetUserDefinedFields(this IDbConnection cnn, IDbTransaction trans, string className)
         {
 
             // Cached per database name and class, so the same class in two databases has separate

@@ -17,7 +17,7 @@ namespace belnetor.MdeNext.Server
         {
             // The sequence numbers must stay unique and stable across renders so that the diffing
             // can match frames; they need not be contiguous across the fragments.
-            RenderFragment<RouteData> found = routeData => foundBuilder =>
+            RenderFragment<Microsoft.AspNetCore.Components.RouteData> found = routeData => foundBuilder =>
             {
                 foundBuilder.OpenComponent<RouteView>(3);
                 foundBuilder.AddAttribute(4, "RouteData", routeData);

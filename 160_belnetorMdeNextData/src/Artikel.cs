@@ -10,7 +10,7 @@ namespace belnetor.MdeNext.Data;
 /// Maps to the ELBELORArtikel table under the alias Artikel; Mandant plus Artikelnummer form the
 /// composite key.
 /// </summary>
-[SqlTableInstruction(sqlTable: "ELBELORArtikel", sqlTableAlias: "Artikel")]
+[SqlTableInstruction(tableName: "ELBELORArtikel", userFieldsClassName: "Artikel")]
 public class ArtikelItem : UserDefinedFieldEntityBase
 {
     /// <summary>

@@ -86,7 +86,7 @@ public static class ArtikelData
         // matched as "%4012345%" against the EAN columns.
         var search = input.Search;
         if (!string.IsNullOrWhiteSpace(search) && search.StartsWith("0"))
-            search = search[1..];
+            search = search.Substring(1);
 
         // MySQL has no OFFSET ... FETCH, so LIMIT/OFFSET is used there. Paging needs a fixed order
         // to stay stable across pages.

@@ -10,7 +10,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Composite key of Mandant, Artikelnummer and AuspraegungID identifies one variant of an article.
 /// </summary>
-[SqlTableInstruction(sqlTable: "ELBELORArtikelVarianten", sqlTableAlias: "Artikelvarianten")]
+[SqlTableInstruction(tableName: "ELBELORArtikelVarianten", userFieldsClassName: "Artikelvarianten")]
 public class ArtikelVariantenItem : UserDefinedFieldEntityBase
 {
     /// <summary>

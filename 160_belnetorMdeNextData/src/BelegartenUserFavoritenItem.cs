@@ -8,7 +8,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// ID is excluded from writes so the database assigns it, yet still serves as the key.
 /// </summary>
-[SqlTableInstruction(sqlTable: "abaMdeBelegartenUserFavoriten")]
+[SqlTableInstruction(tableName: "abaMdeBelegartenUserFavoriten")]
 public class BelegartenUserFavoritenItem
 {
     [SqlIgnoreProperty]

@@ -13,7 +13,7 @@ public static class DictionaryData{
         var sql = "select * from abaDictionary with (readuncommitted)";
         // Dapper buffers by default, so the items filled in the loop are the same instances that
         // the filter below returns.
-        var dictionaryItems = conn.Query<DictionaryItem>(sql, trans: trans);
+        var dictionaryItems = conn.Query<DictionaryItem>(sql, transaction: trans);
         foreach(var item in dictionaryItems)
 	        item.LanguageItems.AddRange(GetLanguageItems(conn, trans, item.ID, sprache));
 

@@ -198,4 +198,102 @@ namespace belnetor.MdeNext.Data
 
         public const int BarcodeParserAIToIgnore = 10103;
     }
+
+
+    public enum BelegStatus
+    {
+        Unknown = 0,
+        NichtVerarbeitet = 1,
+        Verarbeitet = 2,
+        Error = 3,
+        NotUploaded = 4
+    }
+
+    [Flags]
+    public enum MengeVorschlagMode
+    {
+        MaxMengeMdeBelegart = -1,
+        None = 0x0,
+        Scaned = 0x1,
+        SollRest = 0x2,
+        Lagerbestand = 0x4,
+        ArtikelConfig = 0x8
+    }
+
+    public enum SollBelegSperrMode : short
+    {
+        None,
+        Beleg,
+        Position
+    }
+
+    public enum SollBelegUpdateMode
+    {
+        None,
+        Save,
+        SaveAndDone
+    }
+
+    public enum ValidationMessageType
+    {
+        NoMessage,
+        Confirmation,
+        Error,
+        Info,
+        Success,
+        Ok
+    }
+
+    public interface IResetCache
+    {
+        void Reset();
+    }
+
+    public enum PalInPalMode : short
+    {
+        NichtAufloesen,
+        Aufloesen1 = 1,
+        Aufloesen = 3,
+        UserDecision,
+        LastKind
+    }
+
+    public enum AutoAnmeldungModusEnum : short
+    {
+        Nie,
+        Question,
+        Force
+    }
+
+    public enum FavoritTyp : short
+    {
+        Belegart = 0,
+        Lagerplatz = 1,
+        KommissionierungEnde = 2,
+        VerbundEnde = 3
+    }
+
+    public enum MdePositionsType : short
+    {
+
+        NichtDefiniert = -99,
+        
+        Titel = 0,
+        Artikel = 1,
+        Zwischensumme = 2,
+        Text = 3,
+        Alternativ = 4,
+        AnzahlungFuerLeistung = 5,
+        AnzahlungOhneLeistung = 6,
+        
+        Palette = 1000,
+        KommissionierungStart = 1001,
+        KommissionierungEnde = 1002,
+        VerbundEnde = 1003,
+
+        InventurLeerLagerplatz = 2001,
+
+        OnlineProduktionStart = 3001,
+        OnlineProduktionEnde = 3002
+    }
 }

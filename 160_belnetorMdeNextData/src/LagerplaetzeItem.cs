@@ -8,7 +8,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Maps to ELBELORLagerplaetze; PlatzID plus Mandant form the key.
 /// </summary>
-[SqlTableInstruction(sqlTable: "ELBELORLagerplaetze", sqlTableAlias: "Lagerplatz")]
+[SqlTableInstruction(tableName: "ELBELORLagerplaetze", userFieldsClassName: "Lagerplatz")]
 public class LagerplaetzeItem : UserDefinedFieldEntityBase
 {
     /// <summary>

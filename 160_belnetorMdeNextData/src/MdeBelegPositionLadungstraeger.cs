@@ -25,6 +25,14 @@ public class MdeBelegPositionLadungstraeger: UserDefinedFieldEntityBase
 
     public override string UserDefinedFieldsClassName => "MDE-Belegposition-Ladungstraeger";
 
+    /// <summary>
+    /// Values of Typ; 0 are the carriers taken over from the article (abaArtikelLadungstraeger.Typ = 0).
+    /// </summary>
+    public static class LadungstraegerTypen
+    {
+        public const short Eingang = 0;
+    }
+
     #region Keys
 
     /// <summary>

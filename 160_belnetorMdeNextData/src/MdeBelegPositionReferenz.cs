@@ -1,7 +1,6 @@
 using belnetor.Data;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
-using System.Diagnostics.Metrics;
 using System.Linq;
 using System.Text.Json.Serialization;
 

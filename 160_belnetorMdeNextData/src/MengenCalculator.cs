@@ -81,6 +81,13 @@ namespace belnetor.MdeNext.Data
         }
 
         /// <summary>
+        /// Reads units, factors and decimal places from the article of a document position.
+        /// </summary>
+        public MengenCalculator(MdeBelegPosition pos) : this(pos.ArtikelItem)
+        {
+        }
+
+        /// <summary>
         /// Null decimal places become 0. A null or zero factor becomes 1, so a missing factor
         /// leaves quantities unchanged.
         /// </summary>

@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORMitarbeiter]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORMitarbeiter", abaViewTablenameForUserDefinedFields: "Mitarbeiter")]
+[SqlTableInstruction(tableName: "ELBELORMitarbeiter", userFieldsClassName: "Mitarbeiter")]
 public class MitarbeiterItem : UserDefinedFieldEntityBase
 {
     /// <summary>

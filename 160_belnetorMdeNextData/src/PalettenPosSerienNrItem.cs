@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [abaPalettenPosSerienNr]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "abaPalettenPosSerienNr")]
+[SqlTableInstruction(tableName: "abaPalettenPosSerienNr")]
 public class PalettenPosSerienNrItem 
 {
     #region Properties

@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [abaPalettenSperrgruende]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "abaPalettenSperrgruende")]
+[SqlTableInstruction(tableName: "abaPalettenSperrgruende")]
 public class PalettenSperrgruendeItem
 {
     #region Properties

@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsArbeitsgaenge]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsArbeitsgaenge")]
+[SqlTableInstruction(tableName: "ELBELORPpsArbeitsgaenge")]
 public class PpsArbeitsgaengeItem
 {
     #region Properties

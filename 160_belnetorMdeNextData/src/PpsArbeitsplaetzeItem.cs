@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsArbeitsplaetze]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsArbeitsplaetze", abaViewTablenameForUserDefinedFields: "ArbeitsPlatz")]
+[SqlTableInstruction(tableName: "ELBELORPpsArbeitsplaetze", userFieldsClassName: "ArbeitsPlatz")]
 public class PpsArbeitsplaetzeItem : UserDefinedFieldEntityBase
 {
     /// <summary>

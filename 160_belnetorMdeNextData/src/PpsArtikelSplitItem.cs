@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsArtikelSplit]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsArtikelSplit")]
+[SqlTableInstruction(tableName: "ELBELORPpsArtikelSplit")]
 public class PpsArtikelSplitItem
 {
     #region Properties

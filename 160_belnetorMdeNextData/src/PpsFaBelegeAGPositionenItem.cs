@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsFaBelegeAGPositionen]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsFaBelegeAGPositionen")]
+[SqlTableInstruction(tableName: "ELBELORPpsFaBelegeAGPositionen")]
 public class PpsFaBelegeAGPositionenItem
 {
     #region Properties

@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsFaBelege]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsFaBelege")]
+[SqlTableInstruction(tableName: "ELBELORPpsFaBelege")]
 public class PpsFaBelegeItem
 {
     #region Properties

@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsFaBelegePositionen]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsFaBelegePositionen")]
+[SqlTableInstruction(tableName: "ELBELORPpsFaBelegePositionen")]
 public class PpsFaBelegePositionenItem
 {
     #region Properties

@@ -5,7 +5,7 @@ namespace belnetor.MdeNext.Data;
 /// <summary>
 /// Tabelleninhalt der Table [ELBELORPpsStillstandsbegruendungen]
 /// </summary>
-[SqlTableInstruction(dataBaseTable: "ELBELORPpsStillstandsbegruendungen")]
+[SqlTableInstruction(tableName: "ELBELORPpsStillstandsbegruendungen")]
 public class PpsStillstandsbegruendungenItem 
 {
     #region Properties

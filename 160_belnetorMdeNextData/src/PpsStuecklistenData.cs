@@ -2,7 +2,6 @@ using belnetor.Data;
 using Dapper;
 using System;
 using System.Collections.Generic;
-using System.Collections.Immutable;
 using System.Data;
 using System.Linq;
 

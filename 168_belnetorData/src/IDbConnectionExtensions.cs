@@ -11,7 +11,7 @@ namespace belnetor.Data;
 /// </summary>
 public static class IDbConnectionExtensions
 {
-    public static string GetInsertStatement<T>(IDbConnection conn, IDbTransaction trans) where T : new()
+    public static string GetInsertStatement<T>(this IDbConnection conn, IDbTransaction trans) where T : new()
     {
         string result = null;
         if (conn.DBEngine() == DatabaseEngine.SqlServer)
@@ -73,6 +73,14 @@ public static class IDbConnectionExtensions
         }
     }
 
+
+    /// <summary>
+    /// A list binds here rather than to the single-item Insert (whose T would be the list type).
+    /// </summary>
+    public static void Insert<T>(this IDbConnection conn, IDbTransaction trans, List<T> items) where T : new()
+    {
+        Insert(conn, trans, (IEnumerable<T>)items);
+    }
 
     public static void Update<T>(this IDbConnection conn, IDbTransaction trans, T item) where T : new()
     {

@@ -18,6 +18,8 @@ public interface ISqlBuilder
     string GetSqlUpdateString<T>(IDbConnection conn, IDbTransaction trans) where T : new();
     string GetSqlUpdateString<T>(IDbConnection conn, IDbTransaction trans,  string[] addProperties, string[] ignoreProperties) where T : new();
 
+#if !NETSTANDARD2_0
+    // default interface members need a newer runtime than netstandard2.0
     PropertyInfo[] Properties<T>() { return Properties<T>(Array.Empty<string>()); }
 
     PropertyInfo[] Properties<T>(string[] ignoreProperties)
@@ -28,6 +30,7 @@ public interface ISqlBuilder
             .OrderBy(p => p.Name).ToArray()
             ;
     }
+#endif
 }
 
 public abstract class SqlBuilderBase

@@ -78,7 +78,7 @@ namespace belnetor.Data
 
             // Strips the leading separator left when the expression was empty.
             if (result.StartsWith(";"))
-                result = result[1..];
+                result = result.Substring(1);
 
             return result;
         }

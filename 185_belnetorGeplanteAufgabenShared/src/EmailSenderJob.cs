@@ -2,7 +2,6 @@ using belnetor.GeplanteAufgaben.Extensibility;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared;
 using belnetor.Shared.Data;
-using belnetor.Shared.LoggingExtensions;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Generated;
 using System;

@@ -1,5 +1,4 @@
 using belnetor.GeplanteAufgaben.Extensibility;
-using belnetor.Shared.Extensions;
 using belnetor.Shared.FromSage;
 using Dapper;
 using Renlarex.OfficeLine.Engine;

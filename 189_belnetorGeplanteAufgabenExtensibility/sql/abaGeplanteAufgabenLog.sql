@@ -11,3 +11,4 @@ CREATE TABLE abaGeplanteAufgabenLog (
     Step int NOT NULL,
     Steps int NOT NULL
 );
+GO

@@ -22,6 +22,14 @@ namespace SqlServerStandIn
         private static readonly Regex DatePartFunc = new Regex(@"\b(DATEADD|DATEDIFF|DATEPART|DATENAME)\s*\(\s*(\w+)\s*,", Opt);
         private static readonly Regex ConcatAfterLiteral = new Regex(Mark + @"(\d+)" + Mark + @"\s*\+", Opt);
         private static readonly Regex ConcatBeforeLiteral = new Regex(@"\+\s*" + Mark + @"(\d+)" + Mark, Opt);
+        private static readonly Regex OffsetFetch = new Regex(@"\bOFFSET\s+(.+?)\s+ROWS?\s+FETCH\s+(?:NEXT|FIRST)\s+(.+?)\s+ROWS?\s+ONLY\b", Opt);
+        private static readonly Regex Max = new Regex(@"\(\s*MAX\s*\)", Opt);
+        private static readonly Regex RowVersion = new Regex(@"(?<=[\]\w]\s+)(?:ROWVERSION|TIMESTAMP)\b(?:\s+NOT\s+NULL)?", Opt);
+        private static readonly Regex Dbts = new Regex(@"@@DBTS\b", Opt);
+        private static readonly Regex ConvertCall = new Regex(@"\bCONVERT\s*\(", Opt);
+        private static readonly Regex CastCall = new Regex(@"\bCAST\s*\(", Opt);
+        private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
+        private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
         private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
@@ -35,6 +43,7 @@ namespace SqlServerStandIn
             if (string.IsNullOrEmpty(sql)) return sql;
             var literals = new List<string>();
             var code = Protect(sql, literals);
+            for (int i = 0; i < literals.Count; i++) literals[i] = CanonicalDate(literals[i]);
 
             code = TableHints.Replace(code, "");
             code = BareNoLock.Replace(code, "");
@@ -45,10 +54,17 @@ namespace SqlServerStandIn
             code = ConcatAfterLiteral.Replace(code, m => Mark + m.Groups[1].Value + Mark + " ||");
             code = ConcatBeforeLiteral.Replace(code, m => "|| " + Mark + m.Groups[1].Value + Mark);
             code = Truncate.Replace(code, "DELETE FROM");
+            code = IsNull.Replace(code, "IFNULL(");
+            code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
+            code = Dbts.Replace(code, "(SELECT DBTS_BLOB(v) FROM __dbts)");
+            code = RewriteConvert(code);
+            code = RewriteCast(code);
             code = MoveTop(code);
             if (CreateTable.IsMatch(code))
             {
                 code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");
+                code = Max.Replace(code, "");
+                code = RowVersion.Replace(code, "ROWVERSION");
                 code = CharType.Replace(code, m => m.Value + " COLLATE NOCASE");
                 code = Clustered.Replace(code, "");
                 code = OnPrimary.Replace(code, "");
@@ -113,9 +129,94 @@ namespace SqlServerStandIn
             return sb.ToString();
         }
 
+        private static readonly Regex DateLiteral = new Regex(@"^'\d{4}-\d{2}-\d{2}(?:[ T]\d{2}:\d{2}(?::\d{2}(?:\.\d+)?)?)?'$");
+
+        /// <summary>A date literal in the text form the file keeps dates in, so that dates compare as text.</summary>
+        private static string CanonicalDate(string literal)
+        {
+            if (!DateLiteral.IsMatch(literal)) return literal;
+            var d = DateTime.Parse(literal.Trim('\''), System.Globalization.CultureInfo.InvariantCulture);
+            return "'" + SqlServerFunctions.Format(d) + "'";
+        }
+
         internal static string Restore(string code, List<string> literals)
         {
             return Regex.Replace(code, Mark + @"(\d+)" + Mark, m => literals[int.Parse(m.Groups[1].Value)]);
+        }
+
+        /// <summary>CONVERT(type, expr[, style]) -> TSQL_CONVERT('type', expr, style).</summary>
+        private static string RewriteConvert(string code)
+        {
+            int from = 0;
+            while (true)
+            {
+                var m = ConvertCall.Match(code, from);
+                if (!m.Success) return code;
+                var args = SplitArgs(code, m.Index + m.Length, out int end);
+                if (args.Count < 2) { from = m.Index + m.Length; continue; }
+                var repl = "TSQL_CONVERT('" + args[0].Trim().ToLowerInvariant() + "', " + args[1].Trim() + ", " + (args.Count > 2 ? args[2].Trim() : "NULL") + ")";
+                code = code.Substring(0, m.Index) + repl + code.Substring(end + 1);
+                from = m.Index + 13;
+            }
+        }
+
+        /// <summary>CAST(expr AS date/datetime…) -> TSQL_CONVERT (SQLite's CAST would read a date text as a number).</summary>
+        private static string RewriteCast(string code)
+        {
+            int from = 0;
+            while (true)
+            {
+                var m = CastCall.Match(code, from);
+                if (!m.Success) return code;
+                var args = SplitArgs(code, m.Index + m.Length, out int end);
+                var inner = args.Count == 1 ? args[0] : null;
+                int asPos = inner == null ? -1 : LastTopLevelAs(inner);
+                if (asPos < 0 || !DateType.IsMatch(inner.Substring(asPos + 2))) { from = m.Index + m.Length; continue; }
+                var repl = "TSQL_CONVERT('" + inner.Substring(asPos + 2).Trim().ToLowerInvariant() + "', " + inner.Substring(0, asPos) + ", NULL)";
+                code = code.Substring(0, m.Index) + repl + code.Substring(end + 1);
+                from = m.Index + 13;
+            }
+        }
+
+        private static int LastTopLevelAs(string s)
+        {
+            int depth = 0, found = -1;
+            for (int i = 0; i < s.Length; i++)
+            {
+                if (s[i] == '(') depth++;
+                else if (s[i] == ')') depth--;
+                else if (depth == 0 && (i == 0 || char.IsWhiteSpace(s[i - 1])) && IsWord(s, i, "AS")) found = i;
+            }
+            return found;
+        }
+
+        /// <summary>The comma-separated arguments from <paramref name="start"/> (after the opening parenthesis) to the closing one at <paramref name="end"/>.</summary>
+        private static List<string> SplitArgs(string code, int start, out int end)
+        {
+            var args = new List<string>();
+            int depth = 0, argStart = start;
+            for (int i = start; i < code.Length; i++)
+            {
+                char c = code[i];
+                if (c == '(') depth++;
+                else if (c == ')')
+                {
+                    if (depth == 0)
+                    {
+                        args.Add(code.Substring(argStart, i - argStart));
+                        end = i;
+                        return args;
+                    }
+                    depth--;
+                }
+                else if (c == ',' && depth == 0)
+                {
+                    args.Add(code.Substring(argStart, i - argStart));
+                    argStart = i + 1;
+                }
+            }
+            end = code.Length - 1;
+            return new List<string>();
         }
 
         private static bool IsIdentChar(char c) => char.IsLetterOrDigit(c) || c == '_' || c == '@' || c == '#' || c == ']';
@@ -153,7 +254,7 @@ namespace SqlServerStandIn
                     depth--;
                 }
                 else if (c == ';' && depth == 0) return i;
-                else if (depth == 0 && (i == 0 || !IsIdentChar(code[i - 1])) && StartsStatement(code, i)) return i;
+                else if (depth == 0 && cases == 0 && (i == 0 || !IsIdentChar(code[i - 1])) && StartsStatement(code, i)) return i;
             }
             return code.Length;
         }

@@ -25,6 +25,9 @@ namespace belnetor.Mde.Next.Behaviors
         public bool NewPositionNeeded { get; set; }
 
         public short AnzeigeVorschlagLagerplatzModus { get; set; } = 0;
+
+        /// <summary>How the next suggestion is picked (skip the current one, picking only).</summary>
+        public SuggestPositionType? SelectBehavior { get; set; }
     }
 
     public enum MultiPositionVorschlag

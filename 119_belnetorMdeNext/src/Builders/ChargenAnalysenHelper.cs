@@ -17,7 +17,7 @@ namespace belnetor.Mde.Next.Builders
     {
         public async Task<IEnumerable<MdeBelegPositionReferenzChAnalyse>> RequestChargenAnalysen(
             Xamarin.Forms.INavigation navigation, MdeBelegBuilderBase mdeBuilder,
-            MdeBelegPosition mdePos, MdeBelegPositionReferenzCh mdeCharge, bool newCharge)
+            MdeBelegPosition mdePos, MdeBelegPositionReferenzCh mdeCharge, bool newCharge = false)
         {
             try
             {

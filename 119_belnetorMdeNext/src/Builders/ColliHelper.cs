@@ -188,7 +188,7 @@ namespace belnetor.Mde.Next.Builders
             var result = await model.ClosedTask;
             if (result == null) return null;
 
-            await SyncPositionReference(_mdePosRef, result, charge, seriennummer);
+            await SyncPositionReference(_mdePosRef, (IEnumerable<MdeBelegPositionReferenzColli>)result, charge, seriennummer);
 
             return _mdePosRef;
         }

@@ -5,8 +5,6 @@ using System.Threading.Tasks;
 using belnetor.Extensions.Data.FromSage;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.Helpers;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.ViewModels;

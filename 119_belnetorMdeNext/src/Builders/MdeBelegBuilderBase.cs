@@ -1116,7 +1116,7 @@ namespace belnetor.Mde.Next.Builders
             return mdePos;
         }
 
-        public virtual Task<bool> ValidateEvent(BelegartenSubmitEvents eventName, string input, MdeBelegPosition pos)
+        public virtual Task<bool> ValidateEvent(BelegartenSubmitEvents eventName, string input, MdeBelegPosition pos = null)
         {
             return _belegartenEventsService.ProcessEvent(this, eventName, pos, input);
         }
@@ -1129,7 +1129,7 @@ namespace belnetor.Mde.Next.Builders
         {
             return _belegartenEventsService.ProcessUserInputEvent(request);
         }
-        public virtual Task<MdeBelegartenEventRequest> ProcessUserInputEvent(BelegartenUserInputEvents eventName, string input, MdeBelegPosition pos)
+        public virtual Task<MdeBelegartenEventRequest> ProcessUserInputEvent(BelegartenUserInputEvents eventName, string input, MdeBelegPosition pos = null)
         {
             return _belegartenEventsService.ProcessUserInput(this, eventName, pos, input);
         }
@@ -1139,7 +1139,7 @@ namespace belnetor.Mde.Next.Builders
             return _belegartenEventsService.ProcessInitFieldEvent(request);
         }
 
-        public virtual Task<MdeBelegartenEventRequest> ProcessInitFieldEvent(BelegartenInitFieldEvents eventName, string input, MdeBelegPosition pos)
+        public virtual Task<MdeBelegartenEventRequest> ProcessInitFieldEvent(BelegartenInitFieldEvents eventName, string input, MdeBelegPosition pos = null)
         {
             return _belegartenEventsService.ProcessInitField(this, eventName, pos, input);
         }
@@ -1550,7 +1550,7 @@ namespace belnetor.Mde.Next.Builders
         /// <summary>
         ///     Refresh last MdeGeraet Usage Detail via WebService. MdeGeraet is indicated by MachineId
         /// </summary>
-        public virtual async Task RefreshMdeGeraeteUsageDetails(string mdeBelegart)
+        public virtual async Task RefreshMdeGeraeteUsageDetails(string mdeBelegart = null)
         {
             await _mdegeraeteService.RefreshUsageDetails(_settingsService.DeviceService.MachineId(),
                 _settingsService.AppName, _settingsService.MdeUser.UserName, mdeBelegart);

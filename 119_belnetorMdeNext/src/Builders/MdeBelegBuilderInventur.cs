@@ -2,7 +2,6 @@ using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Pages;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
@@ -171,7 +170,7 @@ namespace belnetor.Mde.Next.Builders
             };
             // autoSelect is false, so the user always confirms a document even when only one is
             // listed; null means the selection was cancelled.
-            MdeBelegListItem inventurBelegItem = await _navigation.NavigateToListSearchable(viewModel, autoSelect: false);
+            MdeBelegListItem inventurBelegItem = await _navigation.NavigateToListSearchable(viewModel, autoReturnIfOneDataRecord: false);
             if (inventurBelegItem == null)
             {
                 return false;

@@ -154,7 +154,7 @@ namespace belnetor.Mde.Next.Builders
             };
 
             var sollBelegItem = await _navigation
-                .NavigateToListSearchable<MdeBelegListItem>(viewModel, waitForResult: false);
+                .NavigateToListSearchable<MdeBelegListItem>(viewModel, autoReturnIfOneDataRecord: false);
 
             var sollBeleg = await new MdeBelegDataProvider(_navigation)
                 .GetSollBeleg(sollBelegItem.SessionID, sollBelegItem.MachineID, sollBelegItem.MdeBelID);

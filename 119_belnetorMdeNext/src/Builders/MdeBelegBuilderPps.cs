@@ -3,7 +3,6 @@ using belnetor.Extensions.Data.FromSage;
 using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Validators;
 using belnetor.Mde.Next.ViewModels;
@@ -17,8 +16,6 @@ namespace belnetor.Mde.Next.Builders
 {
     using static Constants;
     using static MdePositionsType;
-    using static MdeBelegStatus;
-    using static MdeBelegOptionen;
     using static AppResources;
 
     /// <summary>

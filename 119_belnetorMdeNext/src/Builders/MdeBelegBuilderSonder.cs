@@ -70,7 +70,7 @@ namespace belnetor.Mde.Next.Builders
                 // Capture repeats only while each pass ends in success and multi-document mode is
                 // on; a null or failed result, or a cancelled selection, ends the loop and closes
                 // the page.
-                while (resultIitem != null && resultIitem.Type == ValidationMessageType.Success && MdeBelegart.MultiBelegModus != MultiBelegModus.NoMultiBeleg)
+                while (resultIitem != null && resultIitem.Type == ValidationMessageType.Success && MdeBelegart.MultiBelegModus != MultiBelegMode.Aus)
                 {
                     resultIitem = await Restart(resultIitem.AutoSaved);
                 }

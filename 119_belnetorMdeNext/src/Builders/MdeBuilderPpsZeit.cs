@@ -208,7 +208,7 @@ namespace belnetor.Mde.Next.Builders
                         p.RessourceTyp == RessourcenListeTypArbeitsgang ||
                         p.RessourceTyp == RessourcenListeTypArbeitsplatz).ToList();
 
-                    var faBelPos = await _navigation.NavigateToList(AppResources.CaptionSelectBelegPosition, dt, faBelPositions);
+                    var faBelPos = await _navigation.NavigateToList<FaBelegPositionItem>(AppResources.CaptionSelectBelegPosition, dt, faBelPositions);
                     if (faBelPos != null)
                     {
                         var request = _belegartenEventsService.GetRequest(BelegartenSubmitEvents.SubmitArbeitsgang, this);

@@ -13,6 +13,13 @@ namespace belnetor.Mde.Next.Builders
         private readonly MdeBelegPosition _mdepos;
         private short _mode;
         public short Mode { get => _mode; }
+
+        /// <summary>Values of Mode (document-type setting 10008): 0 leaves reservations out.</summary>
+        public static class HelperMode
+        {
+            public const short NoReservierung = 0;
+            public const short EigeneReservierung = 1;
+        }
         public List<ReservierungItem> Reservierungen { get; private set; } = new List<ReservierungItem>();
 
         public ReservierungHepler(MdeBelegBuilderBase mdeBuilder, MdeBelegPosition mdePos)

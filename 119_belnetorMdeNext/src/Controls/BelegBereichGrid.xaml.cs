@@ -74,16 +74,17 @@ namespace belnetor.Mde.Next.Controls
                     break;
             }
 
-            var belegarten = MdeBelegartenData.Get(SettingsService.LocalConnection, bereich: bereich).OrderBy(b=>b.Anzeigeindex);
+            var belegarten = MdeBelegartenData.Get(SettingsService.LocalConnection, null, new Dictionary<string, object> { { "Bereich", arg } }).OrderBy(b=>b.Anzeigeindex);
 
             // A picker is shown only for two or more types; with exactly one it starts directly,
             // and with none FirstOrDefault gives null, which StartBelegart ignores.
             if (belegarten.Count() > 1)
             {
                 var page = new BelegartPage(belegarten.ToList());
-                var belegartResult = await page.GetModalAsyncResult();
-                if (belegartResult.Answer)
-                    StartBelegart(belegartResult.Belegart);
+                await Navigation.PushAsync(page);
+                var belegartResult = await page.ListClosedTask;
+                if (belegartResult != null)
+                    StartBelegart(belegartResult);
                 return;
             }
             else StartBelegart(belegarten.FirstOrDefault());

@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.PageModels;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

@@ -9,6 +9,7 @@ namespace belnetor.Mde.Next.Controls;
 
 public partial class IconedEntry : ContentView
 {
+#if OTHER_VERSION // repeat of the members of IconedEntry.xaml.cs (this piece adds KeyboardProperty)
     public static readonly BindableProperty AutoSubmitProperty = BindableProperty.Create(
         propertyName: nameof(Text),
         returnType: typeof(bool),
@@ -59,6 +60,7 @@ public partial class IconedEntry : ContentView
         defaultValue: false,
         defaultBindingMode: BindingMode.OneWay);
 
+#endif
     /// <summary>
     /// A null Keyboard is coerced to Keyboard.Default, so the property never holds null even when a
     /// binding supplies one.
@@ -70,6 +72,7 @@ public partial class IconedEntry : ContentView
         defaultValue: Keyboard.Default,
         defaultBindingMode: BindingMode.OneWay, coerceValue: (o, v) => v != null ? (Keyboard)v : Keyboard.Default);
 
+#if OTHER_VERSION // repeat of the members of IconedEntry.xaml.cs (this piece adds KeyboardProperty)
     public static readonly BindableProperty LeftIconCodeProperty = BindableProperty.Create(
         propertyName: nameof(LeftIconCode),
         returnType: typeof(string),
@@ -370,4 +373,5 @@ public partial class IconedEntry : ContentView
             }
         }
     }
+#endif
 }

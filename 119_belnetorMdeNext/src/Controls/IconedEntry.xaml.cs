@@ -7,7 +7,6 @@ using System.Globalization;
 using System.Windows.Input;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Xamarin.CommunityToolkit.Effects;
 using Xamarin.CommunityToolkit.Behaviors;
 
 namespace belnetor.Mde.Next.Controls

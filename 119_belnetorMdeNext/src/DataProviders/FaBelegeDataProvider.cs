@@ -23,7 +23,7 @@ namespace belnetor.Mde.Next.DataProviders
         /// <summary>
         /// Unlike the other providers, errors here are not caught and reach the caller.
         /// </summary>
-        public async Task<IEnumerable<FaBelegZeitItem>> GetFaBelegeZeits(string mitarbeiterNummer, string search)
+        public async Task<IEnumerable<FaBelegZeitItem>> GetFaBelegeZeits(string mitarbeiterNummer, string search = null)
         {
             if (SettingsService.Online) return await _faBelegeService.GetFaBelegeZeits(mitarbeiterNummer, search);
             return FaBelegData.GetFaBelegeZeits(SettingsService.LocalConnection, null, SettingsService.Mandant, mitarbeiterNummer, search);

@@ -17,7 +17,7 @@ namespace belnetor.Mde.Next.DataProviders
 
         #region CTOR
 
-        public LagerbestandDataProvider(INavigation navigation) : base(navigation)
+        public LagerbestandDataProvider(INavigation navigation = null) : base(navigation)
         {
             _lbService = new LagerbestandService(navigation);
         }

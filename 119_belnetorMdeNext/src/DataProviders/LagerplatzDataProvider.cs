@@ -20,7 +20,7 @@ namespace belnetor.Mde.Next.DataProviders
 
         #region CTOR
 
-        public LagerplatzDataProvider(INavigation navigation) : base(navigation)
+        public LagerplatzDataProvider(INavigation navigation = null) : base(navigation)
         {
             _lpService = new LagerplatzService(navigation);
         }

@@ -71,7 +71,7 @@ namespace belnetor.Mde.Next.DataProviders
             var items = await Get();
             var dt = Application.Current.Resources["Arbeitsplatz"] as DataTemplate;
 
-            return await Navigation.NavigateToList(AppResources.CaptionSelectArbeitsplatz, dt, items.ToList());
+            return await Navigation.NavigateToList<MdeArbeitsplatzItem>(AppResources.CaptionSelectArbeitsplatz, dt, items.ToList());
         }
     }
 }

@@ -98,7 +98,7 @@ namespace belnetor.Mde.Next.DataProviders
 
             await Navigation.PushAsync(new PalettenMultiSelectPage(vm));
 
-            palList = await vm.ClosedTask;
+            palList = (IEnumerable<PalettenItem>)await vm.ClosedTask;
 
             return palList;
         }

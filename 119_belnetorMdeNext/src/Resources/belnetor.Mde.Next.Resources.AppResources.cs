@@ -2610,5 +2610,76 @@ namespace belnetor.Mde.Next.Resources {
                 return ResourceManager.GetString("Version", resourceCulture);
             }
         }
+            internal static string ButtonJa {
+            get {
+                return ResourceManager.GetString("ButtonJa", resourceCulture);
+            }
+        }
+
+        internal static string ButtonNein {
+            get {
+                return ResourceManager.GetString("ButtonNein", resourceCulture);
+            }
+        }
+
+        internal static string CaptionChange {
+            get {
+                return ResourceManager.GetString("CaptionChange", resourceCulture);
+            }
+        }
+
+        internal static string CaptionNoMorePositions {
+            get {
+                return ResourceManager.GetString("CaptionNoMorePositions", resourceCulture);
+            }
+        }
+
+        internal static string CaptionSave {
+            get {
+                return ResourceManager.GetString("CaptionSave", resourceCulture);
+            }
+        }
+
+        internal static string CaptionSollBelegAnlegen {
+            get {
+                return ResourceManager.GetString("CaptionSollBelegAnlegen", resourceCulture);
+            }
+        }
+
+        internal static string CaptionSollBelegSchliessen {
+            get {
+                return ResourceManager.GetString("CaptionSollBelegSchliessen", resourceCulture);
+            }
+        }
+
+        internal static string ErrorMengeIsZero {
+            get {
+                return ResourceManager.GetString("ErrorMengeIsZero", resourceCulture);
+            }
+        }
+
+        internal static string ErrorOrderIdChanged {
+            get {
+                return ResourceManager.GetString("ErrorOrderIdChanged", resourceCulture);
+            }
+        }
+
+        internal static string ErrorPaletteExpected {
+            get {
+                return ResourceManager.GetString("ErrorPaletteExpected", resourceCulture);
+            }
+        }
+
+        internal static string Hint {
+            get {
+                return ResourceManager.GetString("Hint", resourceCulture);
+            }
+        }
+
+        internal static string InventurMengeBezeichnung {
+            get {
+                return ResourceManager.GetString("InventurMengeBezeichnung", resourceCulture);
+            }
+        }
     }
 }

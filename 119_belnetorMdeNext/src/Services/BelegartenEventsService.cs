@@ -18,7 +18,7 @@ namespace belnetor.Mde.Next.Services
         /// Builds the request shared by all event calls from the document being captured. mdePos
         /// may be null for document-level events, in which case every position field stays null.
         /// </summary>
-        public MdeBelegartenEventRequest GetRequest(MdeBelegBuilderBase mdeBuilder, MdeBelegPosition mdePos)
+        public MdeBelegartenEventRequest GetRequest(MdeBelegBuilderBase mdeBuilder, MdeBelegPosition mdePos = null)
         {
             var request = new MdeBelegartenEventRequest()
             {
@@ -57,7 +57,7 @@ namespace belnetor.Mde.Next.Services
 
             // In online-production mode the last BelAufN position is reported as the head article.
             // If there is none, the request goes out without those fields.
-            if (mdeBuilder.MdeBelegart.OnlineProduktionModus != MdeOnlineProduktionModus.None)
+            if (mdeBuilder.MdeBelegart.OnlineProduktionModus != OnlineProduktionModus.None)
             {
                 var last = mdeBuilder.MdeBeleg.Positionen.LastOrDefault(a => a.PosType == MdePositionsType.BelAufN);
                 if (last == null) return request;
@@ -72,7 +72,7 @@ namespace belnetor.Mde.Next.Services
         /// <summary>
         /// Same as the two-argument overload, plus the submit event name. Input is left unset.
         /// </summary>
-        public MdeBelegartenEventRequest GetRequest(BelegartenSubmitEvents eventName, MdeBelegBuilderBase mdeBuilder, MdeBelegPosition mdePos)
+        public MdeBelegartenEventRequest GetRequest(BelegartenSubmitEvents eventName, MdeBelegBuilderBase mdeBuilder, MdeBelegPosition mdePos = null)
         {
             var request = GetRequest(mdeBuilder, mdePos);
             request.EventName = eventName.ToString();

@@ -9,7 +9,7 @@ namespace belnetor.Mde.Next.Services
     public class ChargenService : BaseDataProvider
     {
         
-        public ChargenService(Xamarin.Forms.INavigation navigation) : base(navigation)
+        public ChargenService(Xamarin.Forms.INavigation navigation = null) : base(navigation)
         {
 
         }

@@ -16,7 +16,7 @@ namespace belnetor.Mde.Next.Services
         {
         }
 
-        public async Task<IEnumerable<FaBelegZeitItem>> GetFaBelegeZeits(string mitarbeiterNummer, string search)
+        public async Task<IEnumerable<FaBelegZeitItem>> GetFaBelegeZeits(string mitarbeiterNummer, string search = null)
         {
             try
             {

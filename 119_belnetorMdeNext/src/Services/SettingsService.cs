@@ -12,7 +12,6 @@ using belnetor.Extensions.Data.Encryption;
 using belnetor.Extensions.Http;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Data.Services;
-using belnetor.Mde.Next.Data.Services.Sql;
 using Newtonsoft.Json;
 using Xamarin.CommunityToolkit.Helpers;
 using Xamarin.Essentials;

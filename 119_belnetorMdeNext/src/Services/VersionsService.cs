@@ -42,7 +42,7 @@ namespace belnetor.Mde.Next.Services
             }
         }
 
-        public async Task<string> GetLatestVersion(Platform platform, string version, IProgress<float> progress, CancellationToken cancellationToken = default(CancellationToken))
+        public async Task<string> GetLatestVersion(Platform platform, string version, IProgress<float> progress = null, CancellationToken cancellationToken = default(CancellationToken))
         {
             try
             {

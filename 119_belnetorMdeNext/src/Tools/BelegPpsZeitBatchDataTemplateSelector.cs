@@ -1,5 +1,4 @@
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Data.Entity;
 using belnetor.Mde.Next.ViewModels;
 using Xamarin.Forms;
 

@@ -32,7 +32,7 @@ namespace belnetor.Mde.Next.Tools
         /// Data is loaded before navigating. With exactly one record and auto-return enabled, the
         /// record is returned without ever showing the page.
         /// </summary>
-        public static async Task<T> NavigateToListSearchable<T>(this INavigation navigation, SelectItemBaseViewModel<T> viewModel, bool autoReturnIfOneDataRecord, int autoRefreshIntervall = 0)
+        public static async Task<T> NavigateToListSearchable<T>(this INavigation navigation, SelectItemBaseViewModel<T> viewModel, bool autoReturnIfOneDataRecord = false, int autoRefreshIntervall = 0)
         {
             var page = new SearchableSelectItemPage(viewModel, autoRefreshIntervall);
 

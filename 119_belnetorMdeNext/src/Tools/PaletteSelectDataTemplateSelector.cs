@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Data.Entity;
 using belnetor.Mde.Next.ViewModels;
 using Xamarin.Forms;
 

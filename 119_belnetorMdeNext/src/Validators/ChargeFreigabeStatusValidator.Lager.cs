@@ -1,7 +1,6 @@
 using System;
 using System.Threading.Tasks;
 using belnetor.Mde.Next.Builders;
-using belnetor.Mde.Next.Common.Extensions;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;

@@ -25,7 +25,7 @@ namespace belnetor.Mde.Next.Validators {
 		/// result.
 		/// </summary>
 		private static ValidationMessage ValidateIntern(MdeBelegBuilderBase mdeBuilder, MitarbeiterItem item) {
-			var mitarbeiter = mdeBuilder._settingsService.LocalConnection.SelectByKey(item);
+			var mitarbeiter = mdeBuilder._settingsService.LocalConnection.SelectByKey<MitarbeiterItem>(item);
 
 			// This fails only when the employee is both missing locally and marked inactive. If
 			// either condition is false, validation passes.

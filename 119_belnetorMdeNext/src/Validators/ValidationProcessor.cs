@@ -37,13 +37,13 @@ namespace belnetor.Mde.Next.Validators
         /// <summary>
         /// The key is the full type name of T, so validators for the same item type share one list.
         /// </summary>
-        public void AddValidator<T>(IAsyncValidator<T> validator)
+        public ValidationProcessor AddValidator<T>(IAsyncValidator<T> validator)
         {
             var key = typeof(T).FullName; // Wichtig wenn Dictionary Key an betroffenes Feld angelich wird
-            this.AddValidator(key, validator);
+            return this.AddValidator(key, validator);
         }
 
-        public void AddValidator<T>(string key, IAsyncValidator<T> validator)
+        public ValidationProcessor AddValidator<T>(string key, IAsyncValidator<T> validator)
         {
             // The list is created as List<IAsyncValidator<T>>. Adding a different T under the same
             // key would fail at runtime.
@@ -51,6 +51,7 @@ namespace belnetor.Mde.Next.Validators
                 _validators.Add(key, new List<IAsyncValidator<T>>());        
 
             _validators[key].Add(validator);
+            return this;
         }
 
         /// <summary>

@@ -22,21 +22,21 @@ namespace belnetor.Mde.Next.ViewModels
             // Checks run in order. The special kinds 1000–1003 take precedence over target
             // documents, but a target document shadows 2001, 3001 and 3002. Parent must be
             // non-null once the first four checks fail.
-            if (pos.MdeBelegPosition.PosType == 1001)
+            if ((int)pos.MdeBelegPosition.PosType == 1001)
                 return KommisionierungStartTemplate;
-            else if (pos.MdeBelegPosition.PosType == 1002)
+            else if ((int)pos.MdeBelegPosition.PosType == 1002)
                 return KommisionierungEndeTemplate;
-            else if (pos.MdeBelegPosition.PosType == 1003)
+            else if ((int)pos.MdeBelegPosition.PosType == 1003)
                 return VerbundEndeTemplate;
-            else if (pos.MdeBelegPosition.PosType == 1000)
+            else if ((int)pos.MdeBelegPosition.PosType == 1000)
                 return VerbundPositionTemplate;
             else if (pos.MdeBelegPosition.Parent.IstSollBelegBool)
                 return SollBelegPositionTemplate;
-            else if (pos.MdeBelegPosition.PosType == 2001)
+            else if ((int)pos.MdeBelegPosition.PosType == 2001)
                 return InventurLerrLagerplatzTemplate;
-            else if (pos.MdeBelegPosition.PosType == 3001)
+            else if ((int)pos.MdeBelegPosition.PosType == 3001)
                 return OnlineProduktionHeaderTemplate;
-            else if (pos.MdeBelegPosition.PosType == 3002)
+            else if ((int)pos.MdeBelegPosition.PosType == 3002)
                 return OnlineProduktionEndeTemplate;
             else
                 return StandardPositionTemplate;

@@ -3,7 +3,6 @@ using belnetor.Extensions.Data.FromSage;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Data.Item;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Views;

@@ -3,7 +3,6 @@ using System.Globalization;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
-using belnetor.Extensions.DataAccessObjects;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Resources;

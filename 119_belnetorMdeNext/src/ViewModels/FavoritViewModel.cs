@@ -9,7 +9,6 @@ using belnetor.Mde.Next.Tools;
 using belnetor.Mde.Next.Views;
 using MvvmHelpers.Commands;
 using MvvmHelpers.Interfaces;
-using Xamarin.CommunityToolkit.Objects;
 using Xamarin.Forms;
 
 namespace belnetor.Mde.Next.ViewModels

@@ -1,5 +1,4 @@
 using System.Windows.Input;
-using ABGlobal;
 using belnetor.Mde.Next.DataProviders;
 using MvvmHelpers;
 using MvvmHelpers.Commands;

@@ -1,12 +1,10 @@
 using System;
 using System.Windows.Input;
-using ABGlobal;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Resources;
 using MvvmHelpers.Commands;
 using MvvmHelpers.Interfaces;
 using SignaturePad.Forms;
-using Xamarin.CommunityToolkit.Objects;
 
 namespace belnetor.Mde.Next.ViewModels
 {

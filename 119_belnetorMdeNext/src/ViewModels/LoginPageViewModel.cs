@@ -1,7 +1,5 @@
 using belnetor.Extensions.Data;
 using belnetor.Extensions.Data.Encryption;
-using belnetor.Extensions.Data.Models;
-using belnetor.Extensions.Data.Services;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
@@ -228,7 +226,7 @@ namespace belnetor.Mde.Next.ViewModels
                     if (letzterBeleg != null)
                     {
                         var belegart = MdeBelegartenData.Get(SettingsService.LocalConnection,
-                            null, new Dictionary<string, object>() { { nameof(MdeBelegartenItem.Kennzeichen), letzterBeleg.MdeBelegkennzeichen }, { nameof(MdeBelegartenItem.Mandant), SettingsService.SelectedConnection.ManId } }).FirstOrDefault();
+                            null, new Dictionary<string, object>() { { nameof(MdeBelegartenItem.Kennzeichen), letzterBeleg.MdeBelegkennzeichen } }).FirstOrDefault();
                         if (belegart != null && (belegart.MengenVorschlagModus & 8) != 0)
                         {
                             belegart.Artikeln.Clear();
@@ -451,7 +449,7 @@ namespace belnetor.Mde.Next.ViewModels
             try
             {
                 if (!Kartennummern.Any() && !string.IsNullOrWhiteSpace(UserName)) Kartennummern.Add(UserName.ToLower());
-                var prms = new Dictionary<string, object>() { {nameof(MdeUserItem.Kartennummern),Kartennummern },{nameof(MdeUserItem.UserName),UserName } };
+                var prms = new Dictionary<string, object>() { {"Kartennummern",Kartennummern },{nameof(MdeUserItem.UserName),UserName } };
                 var clause = "(lower(Kartennummer) in @Kartennummern or lower(UserName) = lower(@UserName)) and Aktiv = -1";
                 var users = SettingsService.LocalConnection.SelectByClause<MdeUserItem>(prms, null, clause);
                 if (users == null || !users.Any()) return null;

@@ -4,7 +4,6 @@ using MvvmHelpers.Interfaces;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using belnetor.Mde.Next.Abstractions;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;

@@ -254,7 +254,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// Returns the net weight as text for the current culture, the unchanged input when the
         /// scale did not handle it, or null when only the tare should be stored.
         /// </summary>
-        public async Task<string> GetWaageInput(string input, decimal tara)
+        public async Task<string> GetWaageInput(string input, decimal tara = 0)
         {
             var waageReply = await new WaageService(Navigation).HandleUserInput(input, tara);
             // A null reply means the input was not a scale request, so it is passed through as

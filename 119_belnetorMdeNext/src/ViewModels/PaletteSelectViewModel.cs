@@ -4,7 +4,6 @@ using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.Services.Implementations;
 using MvvmHelpers.Commands;
 using MvvmHelpers.Interfaces;
 using System;

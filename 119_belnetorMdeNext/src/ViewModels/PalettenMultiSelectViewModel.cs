@@ -1,8 +1,6 @@
 using belnetor.Extensions.Data.FromSage;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.Extensions;
-using belnetor.Mde.Next.Views.BaseViews;
 using MvvmHelpers;
 using MvvmHelpers.Commands;
 using MvvmHelpers.Interfaces;
@@ -95,7 +93,7 @@ namespace belnetor.Mde.Next.ViewModels
                 {
                     if (!string.IsNullOrWhiteSpace(ScannerInput))
                     {
-                        var barcodeResult = await ScannerInputService.Parse(ScanField.Artikel, ScannerInput);
+                        var barcodeResult = await ScannerInputService.Parse(ScanField.Artikel, ScannerInput, null);
                         if (barcodeResult.ContainsKey("GTIN"))
                         {
                             var artikelString = barcodeResult["GTIN"];

@@ -3,9 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.FormattedTexts;
-using belnetor.Mde.Next.Helpers;
-using belnetor.Mde.Next.Presentation;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Validators;
 using Xamarin.Forms;
@@ -17,6 +14,7 @@ namespace belnetor.Mde.Next.ViewModels
     {
         #region Methoden
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls ScanPaletteInPositionenMatch
         public async Task<bool> ScanPaletteInPositionenMatch(PalettenItem palItem, bool forceAdd = false)
         {
             // For a stock-affecting document type (Bestandswirkung 1), the location already on the
@@ -99,6 +97,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             return true;
         }
+#endif
 
         #endregion
     }

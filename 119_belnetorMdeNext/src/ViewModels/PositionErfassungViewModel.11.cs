@@ -10,17 +10,11 @@ using Xamarin.Forms;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.DataProviders;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Helpers;
 using belnetor.Extensions;
 using belnetor.Extensions.Data;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.Services.Extensions;
-using belnetor.Mde.Next.ViewModels.Extensions;
 using belnetor.Mde.Next.Views;
-using belnetor.Mde.Next.Views.Components;
-using belnetor.Mde.Next.Views.Extensions;
-using belnetor.Mde.Next.Client;
 
 namespace belnetor.Mde.Next.ViewModels
 {
@@ -31,6 +25,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// LagerplaetzeItem when no choice is needed or a pallet ends picking, and the chosen
         /// location otherwise.
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls EditZiellagerPlatzAsync
         public async Task<LagerplaetzeItem> EditZiellagerPlatzAsync(MdeBelegPosition mdePos = null, bool ignoreKomProcess = false)
         {
             // While picking is running, no location is asked for unless the caller passes
@@ -388,5 +383,6 @@ namespace belnetor.Mde.Next.ViewModels
 
             return result.Item1;
         }
+#endif
     }
 }

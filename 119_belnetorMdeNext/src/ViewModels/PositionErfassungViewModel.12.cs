@@ -16,6 +16,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// <summary>
         /// Aktuallisiert das Quellbeleg Dokument.
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SaveAllPositionsAsync
         public async Task SaveAllPositionsAsync(BelegSaveMode belegSaveMode)
         {
             try
@@ -170,5 +171,6 @@ namespace belnetor.Mde.Next.ViewModels
                 ShowError(e.Message);
             }
         }
+#endif
     }
 }

@@ -3,9 +3,6 @@ using belnetor.Extensions.Data.FromSage;
 using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.Extensions;
-using belnetor.Mde.Next.Models;
-using belnetor.Mde.Next.Dorvaren.AppLink;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Views;
@@ -19,7 +16,6 @@ using Xamarin.CommunityToolkit.ObjectModel;
 using Xamarin.CommunityToolkit.UI.Views;
 using Xamarin.Essentials;
 using Xamarin.Forms;
-using static belnetor.Mde.Next.ViewModels.PositionNeuViewModel;
 
 namespace belnetor.Mde.Next.ViewModels
 {
@@ -222,6 +218,7 @@ namespace belnetor.Mde.Next.ViewModels
 		/// <summary>  Suggests the next position. Wird von aussen aufgerufen oder vom buildevormehover. </summary>
 		/// <param name="suggestPositionBehavior"> The suggest position behavior. </param>
 		/// <param name="forcePositionInit">    The force carried positions. </param>
+#if OTHER_VERSION // other version of SuggestNextPosition (built: PositionErfassungViewModel.14.cs)
 		public async Task SuggestNextPosition(SuggestPositionBehavior suggestPositionBehavior, bool forcePositionInit = false)
 		{
 			var result = await MdeBuilder.OnNewPositionSuggestionRequest(new MdeBelegartenEventRequest() { SuggestPositionBehavior = suggestPositionBehavior, ForcedPositionInit = forcePositionInit });
@@ -244,6 +241,7 @@ namespace belnetor.Mde.Next.ViewModels
 				FocusOnDefaultEntry();
 			}
 		}
+#endif
 
 		#endregion Methods
 	}

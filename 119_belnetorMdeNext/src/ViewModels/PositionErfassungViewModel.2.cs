@@ -14,7 +14,6 @@ using Xamarin.Forms;
 
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Behaviors;
-using static MvvmHelpers.Constants;
 
 namespace belnetor.Mde.Next.ViewModels
 {
@@ -77,7 +76,9 @@ namespace belnetor.Mde.Next.ViewModels
         Queue<UserInputCommand> UserInputCommandQueue { get; set; } = new Queue<UserInputCommand>();
         Stack<MdeBeleg> MdeBelegeStack { get; } = new Stack<MdeBeleg>();
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SollPositionen
         public List<MdeBelegPosition> SollPositionen { get; set; } = new List<MdeBelegPosition>();
+#endif
 
         List<MdeBelegPositionReferenzSn> _serien = new List<MdeBelegPositionReferenzSn>();
 
@@ -759,6 +760,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls GetSollBelegUpdateMode
         private async Task<SollBelegUpdateMode> GetSollBelegUpdateMode()
         {
             
@@ -780,6 +782,7 @@ namespace belnetor.Mde.Next.ViewModels
                 Save2NewBeleg = !ret.Item1.Value,
             };
         }
+#endif
 
         async Task RelieseSollPosition()
         {
@@ -808,6 +811,7 @@ namespace belnetor.Mde.Next.ViewModels
             return await MdeBuilder.GetVorschlagSollPositionLagerplatzId(title2);
         }
 
+#if OTHER_VERSION // other version of SuggestNextPosition (built: PositionErfassungViewModel.14.cs)
         public async Task SuggestNextPosition(SuggestPositionBehavior suggestPositionBehavior, bool forcePositionInit = false)
         {
             var posnsFlat = MdeBuilder.MdeBeleg.PositionenFlattern();
@@ -938,6 +942,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             return;
         }
+#endif
 
         private async Task<bool> ValidatePalette(PalettenItem palItem)
         {

@@ -9,13 +9,9 @@ using Xamarin.Forms;
 using belnetor.Extensions.Data;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Data.Customers;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.DataSync;
-using belnetor.Mde.Next.Localization;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.Utilities;
 using belnetor.Mde.Next.Views;
 using Rg.Plugins.Popup.Extensions;
 
@@ -431,6 +427,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
         await ShowPositions();
     }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls AutoSaveIfRequired
     private async Task AutoSaveIfRequired()
     {
         if (MdeBuilder.MdeBelegart.OnlineKommissionierungModus == 1 ||
@@ -458,6 +455,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
             }
         }
     }
+#endif
 
     private async Task<bool> RequestSignature()
     {
@@ -520,7 +518,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
     /// Anzeige des Memo-Felds sowie der ABF-Felder des MdeBeleg's
     /// </summary>
     /// <returns>True = Speichern, False = Abbrechen</returns>
-    public async Task<bool> ShowMdeBelegKopfInfo(bool editMemo)
+    public async Task<bool> ShowMdeBelegKopfInfo(bool editMemo = false)
     {
         try
         {

@@ -8,7 +8,6 @@ using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Views;
-using belnetor.Mde.Next.Views.Popups;
 using Xamarin.CommunityToolkit.ObjectModel;
 using Xamarin.Forms;
 using Rg.Plugins.Popup.Services;
@@ -45,6 +44,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls Zielpaletteerfassung
         async Task Zielpaletteerfassung()
         {
             try
@@ -67,7 +67,9 @@ namespace belnetor.Mde.Next.ViewModels
                 ShowError(exc.Message);
             }
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls Zielpaketerfassung
         async Task Zielpaketerfassung()
         {
             try
@@ -80,6 +82,7 @@ namespace belnetor.Mde.Next.ViewModels
                 ShowError(exc.Message);
             }
         }
+#endif
 
         async Task HandleImages()
         {
@@ -106,6 +109,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls ChangeVisibilityBelegKopfLayout
         void ChangeVisibilityBelegKopfLayout()
         {
             if (ShowMdeBelegKopf)
@@ -117,7 +121,9 @@ namespace belnetor.Mde.Next.ViewModels
                 HideMdeBelegKopfInfo();
             }
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls PositionChanged
         void PositionChanged()
         {
             if (MdeBelegPosition != null)
@@ -209,7 +215,9 @@ namespace belnetor.Mde.Next.ViewModels
 
             OnPropertyChanged(nameof(Menge));
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls CheckoutPalett
         void CheckoutPalett()
         {
             // A PPS pallet is only looked up when the position references a load carrier.
@@ -231,7 +239,9 @@ namespace belnetor.Mde.Next.ViewModels
                 BarhandlerInputReceived("*PS*" + ppsPalette.PaletteID, false);
             }
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls DeassignPalett
         void DeassignPalett()
         {
             // Every position on the same carrier number is marked fulfilled. The "*PD*" input and
@@ -245,7 +255,9 @@ namespace belnetor.Mde.Next.ViewModels
                 SaveBeleg(BelegSaveMode.OfflineCompletion);
             }
         }
+#endif
 
+#if OTHER_VERSION // other version: EinheitenItem and its data provider exist nowhere, nothing calls GetEinheiten
         IEnumerable<EinheitenItem> GetEinheiten(MdeBelegPosition value)
         {
             // This call also replaces the current position with the one passed in.
@@ -280,7 +292,9 @@ namespace belnetor.Mde.Next.ViewModels
             // check for it.
             return null;
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls GetPal
         IEnumerable<LadungstraegerItem> GetPal()
         {
             return this.LadungstraegerDataProvider.GetAll(p =>
@@ -288,7 +302,9 @@ namespace belnetor.Mde.Next.ViewModels
                             && p.Typ == (byte)LadungstraegerTypeEnum.PpsLadungstraeger
                         ).ToList();
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls LagerPalettevisible
         bool LagerPalettevisible
         {
             get
@@ -301,11 +317,13 @@ namespace belnetor.Mde.Next.ViewModels
                 && MobileApiService.Settings.ServiceEnviromentType != ServiceEnviromentTypeEnum.Offline;
             }
         }
+#endif
 
         /// <summary>
         /// Visibility if Verfallsdatum is there
         /// </summary>
         /// <returns>true if Verfallsdatum exists</returns>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls GetExistsExpiration
         public bool GetExistsExpiration()
         {
             // AbsatzLE documents never show expiry data, even when the header requests an expiry
@@ -313,10 +331,12 @@ namespace belnetor.Mde.Next.ViewModels
             return this.MdeBuilder.Belegkopf.BelegartMode != BelegartMode.AbsatzLE
                 && this.MdeBuilder.Belegkopf.IsCheckExpiration;
         }
+#endif
 
         /// <summary>
         /// Update the ChargeDatum if the Verfallsdatum is there and was not set
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls UpdateVerfallsdatum
         public void UpdateVerfallsdatum()
         {
             if (this.MdeBuilder.Belegkopf.IsCheckExpiration)
@@ -329,10 +349,12 @@ namespace belnetor.Mde.Next.ViewModels
                 }
             }
         }
+#endif
 
         /// <summary>
         /// Get the Exspirations from the Bestand
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls GetExpirations
         public IEnumerable<ChargeBestandItem> GetExpirations()
         {
             // Without both an article and a storage location, an empty list is returned so callers
@@ -346,15 +368,19 @@ namespace belnetor.Mde.Next.ViewModels
                 return new List<ChargeBestandItem>();
             }
         }
+#endif
 
         /// <summary>
         /// async void: any exception from the popup is not caught here.
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls OpenProductInfo
         async void OpenProductInfo()
         {
             await PopupNavigation.Instance.PushAsync(new PositionInformationPopUp(this.MdeBelegPosition));
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls AssignLadungstraeger
         async void AssignLadungstraeger()
         {
             // The dialog's first button means the whole carrier is assigned. Any other result
@@ -377,7 +403,9 @@ namespace belnetor.Mde.Next.ViewModels
 
             await HandleOnlineKommissionierungMode(MdePositionsType.Palettenkommissionierung);
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls DisassignLadungstraeger
         async void DisassignLadungstraeger()
         {
             LadungstraegerItem ladungstraegerItem = this.MdeBelegPosition.ReferenzTyp == ReferenzType.Ladungstraeger ? this.LadungstraegerDataProvider.GetAll(p =>
@@ -398,5 +426,6 @@ namespace belnetor.Mde.Next.ViewModels
                 RfidDialog.Show(Translator.GetText("BarcodeScannenPixelbee"), handler: async (object a) => await HandleDeCommissionning((string)a));
             }
         }
+#endif
     }
 }

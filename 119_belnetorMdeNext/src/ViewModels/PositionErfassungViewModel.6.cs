@@ -4,7 +4,6 @@ using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.Utils;
 using belnetor.Mde.Next.Views;
 using MvvmHelpers;
 using System;
@@ -71,6 +70,7 @@ namespace belnetor.Mde.Next.ViewModels
             await ShowPositions();
         }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls DelayedStartOnlineProduktion
         async Task DelayedStartOnlineProduktion()
         {
             MdeBeleg subBeleg = await MdeBuilder.RequestSollBelegPpsStueckliste(true, true, true, this.MdeBelegPosition, this.MdeBelegPosition.ArtikelItem, MdeBelegPosition.ArtikelVariantItem, this.MdeBelegPosition.Lagerplatz);
@@ -91,6 +91,7 @@ namespace belnetor.Mde.Next.ViewModels
                 OnPropertyChanged("ShowOnlineKommMaster");
             }
         }
+#endif
 
         /// <summary>
         /// With any position of the target document not fulfilled, ending needs the user's

@@ -3,10 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Interfaces;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.Utilities;
 using belnetor.Mde.Next.Views;
 using MvvmHelpers;
 using Xamarin.Forms;
@@ -18,6 +16,7 @@ namespace belnetor.Mde.Next.ViewModels
     {
         #region Private methods
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SubmitScanPositionAsync
         private async Task SubmitScanPositionAsync()
         {
             if (MdeBuilder.MdeBelegart.OnlineKommissionierungModus == 1 || MdeBuilder.MdeBelegart.OnlineKommissionierungModus == 3)
@@ -114,6 +113,7 @@ namespace belnetor.Mde.Next.ViewModels
             VeNummerReadonly = false;
             await AutoShowPositions(false);
         }
+#endif
         #endregion
 
         #region Public methods
@@ -122,6 +122,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// (SollBeleg). Forced modes return at once without any dialog. All other modes lead to a
         /// dialog, and closing it without a choice yields Cancelled.
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SaveBelegModeDependency
         public async Task<SollBelegUpdateMode> SaveBelegModeDependency()
         {
             SollBelegUpdateMode sollBelegMode = SollBelegUpdateMode.Cancelled;
@@ -237,6 +238,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             return sollBelegMode;
         }
+#endif
         #endregion
     }
 }

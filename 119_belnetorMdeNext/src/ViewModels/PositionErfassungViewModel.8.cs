@@ -1,12 +1,8 @@
-using belnetor.Extensions.DataSync.Abstraction.Models;
 using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.Handling;
-using belnetor.Mde.Next.Pages;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.Toasts;
 using belnetor.Mde.Next.Validators;
 using belnetor.Mde.Next.Views;
 using MvvmHelpers;
@@ -24,6 +20,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// <summary>
         /// Handle barcode scann
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls OnBarcodeScanned
         public async Task<bool> OnBarcodeScanned()
         {
             bool result = true;
@@ -196,6 +193,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             return result;
         }
+#endif
 
         /// <summary>
         /// Submit data

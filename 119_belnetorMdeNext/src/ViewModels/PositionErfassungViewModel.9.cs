@@ -6,10 +6,8 @@ using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.DataProviders;
-using belnetor.Mde.Next.Extensions;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.UI.Views.Lists;
 using belnetor.Mde.Next.Validators;
 using Dapper;
 using Microsoft.Extensions.Logging;
@@ -29,6 +27,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// quantity together. Returns true once the label is consumed, even when an error was
         /// shown; false means the label was not of this kind and the caller may try another lookup.
         /// </summary>
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SearchGS1LabelChargenInBestand
         public async Task<bool> SearchGS1LabelChargenInBestand(BarCodeResult result)
         {
             decimal? menge = result.GetMenge;
@@ -191,6 +190,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             return false;
         }
+#endif
 
 
         /// <summary>

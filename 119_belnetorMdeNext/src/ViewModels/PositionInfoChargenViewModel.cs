@@ -24,11 +24,11 @@ namespace belnetor.Mde.Next.ViewModels
                 short dezimalstellen = Dezimalstellen;
                 // A missing quantity counts as 0. If the quantity is fractional and no decimals
                 // are configured, two decimals are shown, so 1.5 becomes "1.50".
-                if (Math.Ceiling(MdeBelegPositionReferenzCharge.Menge ?? default(double)) != (MdeBelegPositionReferenzCharge.Menge ?? default(double)) &&
+                if (Math.Ceiling(MdeBelegPositionReferenzCharge.Menge ?? default(decimal)) != (MdeBelegPositionReferenzCharge.Menge ?? default(decimal)) &&
                     dezimalstellen == 0)
                     dezimalstellen = 2;
                 return
-                    (MdeBelegPositionReferenzCharge.Menge ?? default(double)).ToString($"N{dezimalstellen}");
+                    (MdeBelegPositionReferenzCharge.Menge ?? default(decimal)).ToString($"N{dezimalstellen}");
             }
         }
         public string MengeDisplayCaption => AppResources.CaptionMenge + " (" + Mengeneinheit + ")";

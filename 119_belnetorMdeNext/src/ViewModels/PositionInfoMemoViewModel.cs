@@ -3,7 +3,6 @@ using System;
 using System.Threading.Tasks;
 using System.Windows.Input;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Helpers.Extensions;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Views;

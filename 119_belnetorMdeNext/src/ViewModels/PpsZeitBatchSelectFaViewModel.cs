@@ -1,7 +1,5 @@
-using belnetor.Extensions.Mvvm;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Event;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Views;

@@ -13,7 +13,10 @@ namespace belnetor.Mde.Next.ViewModels
     public enum ZeitRuckmeldungBatchMode
     {
         New,
-        Started
+        Started,
+        // names the builder uses: a new batch is started, a started one is ended
+        Start = New,
+        End = Started
     }
 
 
@@ -25,7 +28,7 @@ namespace belnetor.Mde.Next.ViewModels
         public IAsyncCommand SwitchMitarbeiterCommand { get; set; }
         public IAsyncCommand SubmitArbeitsgangFilterCommand { get; set; }
         public IAsyncCommand FilterCommand { get; set; }
-        public ZeitRuckmeldungMode FaRequestMode { get; set; }
+        public ZeitRmMode FaRequestMode { get; set; }
 
         private ZeitRuckmeldungBatchMode _mode;
 

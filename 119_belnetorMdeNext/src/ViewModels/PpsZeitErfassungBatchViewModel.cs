@@ -1,5 +1,4 @@
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Helpers;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Validators;

@@ -10,8 +10,6 @@ using System.Windows.Input;
 using belnetor.Extensions.Data;
 using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.Interfaces;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.Views;

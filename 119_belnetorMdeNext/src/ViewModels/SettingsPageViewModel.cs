@@ -5,7 +5,6 @@ using System.Linq;
 using System.Net.Http;
 using System.Threading.Tasks;
 using belnetor.Extensions.Data;
-using belnetor.Extensions.Data.DataSync;
 using belnetor.Extensions.Http;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;

@@ -9,12 +9,10 @@ using Xamarin.Forms.Xaml;
 
 using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Controls;
-using belnetor.Mde.Next.Modells;
 using belnetor.Mde.Next.ViewModels;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ArtikelMultiSelectPage : ContentPage
     {
         /// <summary>

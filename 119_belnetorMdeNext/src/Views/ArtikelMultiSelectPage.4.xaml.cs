@@ -13,7 +13,6 @@ namespace belnetor.Mde.Next.Views
     /// Page for multi-selection in the Artikel list
     /// </summary>
     [SuppressMessage("Style", "IDE1006:Naming Styles", Justification = "XAML")]
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ArtikelMultiSelectPage : ContentPage
     {
     }

@@ -1,7 +1,6 @@
 using System;
 using System.Threading.Tasks;
 using belnetor.Extensions.Data;
-using belnetor.Mde.Next.Connectivity;
 using belnetor.Mde.Next.Controls;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Services;

@@ -3,12 +3,10 @@ using System.Threading.Tasks;
 using Xamarin.CommunityToolkit.ObjectModel;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.ViewModels;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositiondetailsPage : TabbedPage
     {
         public BelegPositiondetailsViewModel Model;

@@ -16,6 +16,7 @@ namespace belnetor.Mde.Next.Views
         /// OnEditClicked) and "Menge" (a DoubleListView). Tabs show in the order they are added to
         /// Children.
         /// </summary>
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         public BelegPositiondetailsPage()
         {
             this.SetValue(global::Xamarin.Forms.NavigationPage.HasNavigationBarProperty, false);
@@ -45,6 +46,7 @@ namespace belnetor.Mde.Next.Views
             childList.HasToolbar = false;
             this.Children.Add(subCategory1);
         }
+#endif
 
         /// <summary>
         /// Builds the cell for one stock entry: a colour bar on the left and a four-row grid. Row 0
@@ -225,11 +227,13 @@ namespace belnetor.Mde.Next.Views
         /// Looks in the page's own resources first, then in the application resources. If neither
         /// holds the key, the indexer throws. A value that is not a Color makes the cast throw.
         /// </summary>
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         private Color GetResourceColor(string key)
         {
             if (Resources != null && Resources.TryGetValue(key, out var value))
                 return (Color)value;
             return (Color)Application.Current.Resources[key];
         }
+#endif
     }
 }

@@ -17,7 +17,6 @@ using belnetor.Mde.Next.Data.Services;
 
 using belnetor.Mde.Next.DataProviders;
 
-using belnetor.Mde.Next.Extensions;
 
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
@@ -302,6 +301,7 @@ namespace belnetor.Mde.Next.Views
             finally { }
         }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls ListLagerbestand_ItemTapped
         private void ListLagerbestand_ItemTapped(object sender, ItemTappedEventArgs e)
         {
             PositionInfoLagerbestandItemViewModel item = e.Item as PositionInfoLagerbestandItemViewModel;
@@ -331,7 +331,9 @@ namespace belnetor.Mde.Next.Views
                 this.SubmitLagerplatzBar.IsVisible = true;
             }
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls ListPalettenLagerbestand_ItemTapped
         private void ListPalettenLagerbestand_ItemTapped(object sender, ItemTappedEventArgs e)
         {
             PositionInfoPalettenbestandItemViewModel item = e.Item as PositionInfoPalettenbestandItemViewModel;
@@ -357,7 +359,9 @@ namespace belnetor.Mde.Next.Views
                 this.SubmitPalettenBestandBar.IsVisible = _palettenbestandViewModel.PosInfoPalettenbestandList.Any(a => a.Selected);
             }
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls ListPalettenLagerbestandVater_ItemTapped
         private void ListPalettenLagerbestandVater_ItemTapped(object sender, ItemTappedEventArgs e)
         {
             PositionInfoPalettenbestandItemViewModel item = e.Item as PositionInfoPalettenbestandItemViewModel;
@@ -382,5 +386,6 @@ namespace belnetor.Mde.Next.Views
                 this.SubmitPalettenBestandVaterBar.IsVisible = _palettenbestandVaterViewModel.PosInfoPalettenbestandList.Any(a => a.Selected);
             }
         }
+#endif
     }
 }

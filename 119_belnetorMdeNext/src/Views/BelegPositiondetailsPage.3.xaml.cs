@@ -13,7 +13,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositiondetailsPage : TabbedPage
     {
         private async Task<Dictionary<string, ArtikelBestandItem>> SubstructReservierungArtikelBestandAsync()
@@ -33,6 +32,7 @@ namespace belnetor.Mde.Next.Views
             return _artikelBestand;
         }
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SubstructReservierungChargenBestandAsync
         private async Task<Dictionary<string, ArtikelBestandItem>> SubstructReservierungChargenBestandAsync()
         {
             if (_chargenBestand != null && _chargenBestand.Any()) return _chargenBestand;
@@ -53,7 +53,9 @@ namespace belnetor.Mde.Next.Views
             _chargenBestand = _artikelBestand;
             return _chargenBestand;
         }
+#endif
 
+#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SubstructReservierungSeriennummernBestandAsync
         private async Task<Dictionary<string, ArtikelBestandItem>> SubstructReservierungSeriennummernBestandAsync()
         {
             if (_serienNrBestand != null && _serienNrBestand.Any()) return _serienNrBestand;
@@ -69,6 +71,7 @@ namespace belnetor.Mde.Next.Views
             _serienNrBestand = _artikelBestand;
             return _serienNrBestand;
         }
+#endif
 
         private async Task InitUserFields()
         {

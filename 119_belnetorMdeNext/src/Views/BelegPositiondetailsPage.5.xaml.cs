@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Extensions;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.ViewModels;
 using belnetor.Mde.Next.Data;
@@ -9,8 +8,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-	[XamlFilePath("Views\\BelegPositiondetailsPage.xaml")]
-	[XamlCompilation(XamlCompilationOptions.Compile)]
 	public partial class BelegPositiondetailsPage : TabbedPage
 	{
 	}

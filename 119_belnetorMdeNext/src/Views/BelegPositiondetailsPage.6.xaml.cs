@@ -2,7 +2,6 @@ using Microsoft.Extensions.Logging;
 using belnetor.Extensions.Data;
 
 using Xamarin.Forms;
-using belnetor.Mde.Next.Data.Models;
 using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views {
@@ -11,7 +10,6 @@ namespace belnetor.Mde.Next.Views {
     /// <summary>
     /// Interaction logic for BelegPositiondetailsPage.xaml
     /// </summary>
-    [XamlCompilation(XamlCompilationOptions.Compile)]
 
     public partial class BelegPositiondetailsPage : TabbedPage {
         /// <summary>

@@ -3,7 +3,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositiondetailsPage : TabbedPage
     {
         /// <summary>
@@ -11,6 +10,7 @@ namespace belnetor.Mde.Next.Views
         /// name and an auto column for the stock figure, with a 1-unit divider below. Returns the
         /// ViewCell as object, so callers must cast it.
         /// </summary>
+#if OTHER_VERSION // other version of LoadDataTemplate (built: BelegPositiondetailsPage.7)
         static object LoadDataTemplate()
         {
             var iconLagerbestand = new Label
@@ -122,5 +122,6 @@ namespace belnetor.Mde.Next.Views
                 }
             };
         }
+#endif
     }
 }

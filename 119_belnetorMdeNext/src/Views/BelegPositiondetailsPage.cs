@@ -1,15 +1,11 @@
 using System;
 using belnetor.Extensions.Data;
-using belnetor.Mde.Next.Data.Models;
 using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.ViewModels.MdeBelegPositions;
 
 using Microsoft.Extensions.DependencyInjection;
 using Xamarin.Forms;
 
 using belnetor.Mde.Next.Resources;
-using belnetor.Mde.Next.Models.ArticleInfo.ChargenInfos;
-using belnetor.Mde.Next.Models.ArticleInfo;
 using Plugin.Connectivity;
 
 namespace belnetor.Mde.Next.Views

@@ -1,11 +1,9 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using belnetor.Mde.Next.Basics;
 using belnetor.Mde.Next.ViewModels;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
         BelegPositionenViewModel viewModel;

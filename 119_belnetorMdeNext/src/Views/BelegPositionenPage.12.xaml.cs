@@ -6,13 +6,14 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         public BelegPositionenPage()
         {
             InitializeComponent();
         }
+#endif
 
         /// <summary>
         /// Builds one list row: a colour bar on the left, then a vertical stack with the header,

@@ -3,7 +3,6 @@ using Color = System.Drawing.Color;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Models;
 using Xamarin.Forms.Extended;
 using Rg.Plugins.Popup.Extensions;
 using Xamarin.Essentials;
@@ -16,7 +15,6 @@ using belnetor.Mde.Next.Services;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
     }

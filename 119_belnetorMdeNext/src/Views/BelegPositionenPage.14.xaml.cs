@@ -1,6 +1,4 @@
-using belnetor.Mde.Next.Data.Models;
 using belnetor.Mde.Next.Data.Services;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.ViewModels;
 using Xamarin.CommunityToolkit.UI.Views;
 using Xamarin.Forms;
@@ -8,7 +6,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
     }

@@ -6,7 +6,6 @@ using belnetor.Mde.Next.ViewModels;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation (XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
         private DataTemplate CreateCaptionTemplate()

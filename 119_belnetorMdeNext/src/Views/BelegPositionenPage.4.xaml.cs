@@ -5,7 +5,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
     }

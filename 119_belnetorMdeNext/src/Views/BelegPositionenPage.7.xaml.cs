@@ -4,13 +4,14 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     {
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         public BelegPositionenPage()
         {
             InitializeComponent ();
         }
+#endif
 
         private DataTemplate CreateKommissionierungEndeTemplate()
         {
@@ -148,6 +149,7 @@ namespace belnetor.Mde.Next.Views
             return extension.ProvideValue(null);
         }
 
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         private Color GetResourceColor(string key)
         {
             // Page resources are checked first so a page-level colour overrides the application
@@ -157,5 +159,6 @@ namespace belnetor.Mde.Next.Views
                 return (Color)value;
             return (Color)Application.Current.Resources[key];
         }
+#endif
     }
 }

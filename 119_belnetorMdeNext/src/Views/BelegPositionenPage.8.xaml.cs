@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Data.Enums;
 using belnetor.Mde.Next.ViewModels;
 using Rg.Plugins.Popup.Events;
 using Rg.Plugins.Popup.Services;
@@ -6,7 +5,6 @@ using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage {
         /// <summary>
         /// True only when running on Android or iOS; every other runtime platform yields false.

@@ -7,7 +7,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BelegPositionenPage : ContentPage
     { }
 }

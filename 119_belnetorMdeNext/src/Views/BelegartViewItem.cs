@@ -1,6 +1,5 @@
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Resources;
-using belnetor.Mde.Next.Services.UIService;
 using System;
 using System.ComponentModel;
 using Xamarin.Forms;

@@ -4,7 +4,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlFilePath("Views\\Dialogs\\BusyPopUp.xaml")]
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BusyPopUp : Xamarin.CommunityToolkit.UI.Views.Popup
     {

@@ -4,7 +4,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlFilePath("Views\\Dialogs\\BusyPopupPage.xaml")]
     public partial class BusyPopupPage : PopupPage
     {
         /// <summary>

@@ -1,5 +1,4 @@
 using belnetor.Mde.Next.Builders;
-using belnetor.Mde.Next.Common.Extensions;
 using belnetor.Mde.Next.Controls;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Resources;
@@ -69,7 +68,7 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
         SubmitCommand = new AsyncCommand(Submit);
         if (EnableBackButtonOverride)
         {
-            CustomBackButtonAction = () => ((Page)this).OnBackButtonPressed();
+            CustomBackButtonAction = () => OnBackButtonPressed();
         }
     }
     #endregion

@@ -45,7 +45,7 @@ namespace belnetor.Mde.Next.Views
                 nameof(Message),
                 typeof(string),
                 typeof(DialogBasePopUp),
-                Resources.AppResources.AreYouSure,
+                global::belnetor.Mde.Next.Resources.AppResources.AreYouSure,
                 BindingMode.TwoWay
                 );
         /// <summary>
@@ -119,7 +119,7 @@ namespace belnetor.Mde.Next.Views
                 nameof(YesCaption),
                 typeof(string),
                 typeof(DialogBasePopUp),
-                Resources.AppResources.DialogYes,
+                global::belnetor.Mde.Next.Resources.AppResources.DialogYes,
                 BindingMode.TwoWay
                 );
         public string YesCaption
@@ -193,7 +193,7 @@ namespace belnetor.Mde.Next.Views
                 nameof(NoCaption),
                 typeof(string),
                 typeof(DialogBasePopUp),
-                Resources.AppResources.DialogNo,
+                global::belnetor.Mde.Next.Resources.AppResources.DialogNo,
                 BindingMode.TwoWay
                 );
         public string NoCaption
@@ -264,7 +264,7 @@ namespace belnetor.Mde.Next.Views
                 nameof(CancelCaption),
                 typeof(string),
                 typeof(DialogBasePopUp),
-                Resources.AppResources.Cancel,
+                global::belnetor.Mde.Next.Resources.AppResources.Cancel,
                 BindingMode.TwoWay
                 );
         public string CancelCaption

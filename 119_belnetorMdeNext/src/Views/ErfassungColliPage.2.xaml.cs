@@ -9,7 +9,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ErfassungColliPage : ContentPage
     {
         public ErfassungColliPage()

@@ -5,7 +5,6 @@ using belnetor.Mde.Next.Controls;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ErfassungPositionenPage : AndroidBackButtonContentPage
     {
         public ErfassungPositionenPage()
@@ -39,18 +38,18 @@ namespace belnetor.Mde.Next.Views
 
             // The placeholder shows the expected location name, while Text receives the scanned
             // value; both entries use this pair of bindings.
-            LagerPlatzEntry.SetBinding(IconedEntry.PlaceholderProperty, "Kurzbezeichnung");
-            LagerPlatzEntry.SetBinding(IconedEntry.IconTappedCommandProperty, "SelectLagerPlatzCommand");
-            LagerPlatzEntry.SetBinding(IconedEntry.ReturnCommandProperty, "SubmitLagerPlatzCommand");
+            LagerPlatzEntry.SetBinding(IconedEntry.TitleProperty, "Kurzbezeichnung");
+            LagerPlatzEntry.SetBinding(IconedEntry.RightIconTappedCommandProperty, "SelectLagerPlatzCommand");
+            LagerPlatzEntry.SetBinding(IconedEntry.SubmitCommandProperty, "SubmitLagerPlatzCommand");
             // Read-only is bound rather than fixed, so the view model can lock the location once
             // it is set.
-            LagerPlatzEntry.SetBinding(IconedEntry.IsReadOnlyProperty, "LagerkennungReadonly");
+            LagerPlatzEntry.SetBinding(IconedEntry.IsReadonlyProperty, "LagerkennungReadonly");
             LagerPlatzEntry.SetBinding(IconedEntry.TextProperty, "KurzbezeichnungScanned");
 
-            VENummerEntry.SetBinding(IconedEntry.PlaceholderProperty, "VENummer");
-            VENummerEntry.SetBinding(IconedEntry.ReturnCommandProperty, "SubmitArtikelCommand");
-            VENummerEntry.SetBinding(IconedEntry.IconTappedCommandProperty, "SelectArtikelCommand");
-            VENummerEntry.SetBinding(IconedEntry.IsReadOnlyProperty, "VeNummerReadonly");
+            VENummerEntry.SetBinding(IconedEntry.TitleProperty, "VENummer");
+            VENummerEntry.SetBinding(IconedEntry.SubmitCommandProperty, "SubmitArtikelCommand");
+            VENummerEntry.SetBinding(IconedEntry.RightIconTappedCommandProperty, "SelectArtikelCommand");
+            VENummerEntry.SetBinding(IconedEntry.IsReadonlyProperty, "VeNummerReadonly");
             VENummerEntry.SetBinding(IconedEntry.TextProperty, "VENummerScanned");
 
             var artikelnummerLabel = new Label();

@@ -1,7 +1,6 @@
 using belnetor.Mde.Next.Controls;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Extensions;
 using System;
 using System.Threading.Tasks;
 using Xamarin.Forms;

@@ -1,7 +1,6 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Singletons;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Views;
 using belnetor.Mde.Next.Controls;
@@ -10,7 +9,6 @@ using Xamarin.CommunityToolkit.Extensions;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class FaBelegZeitListPage : ContentPage
     {
         /// <summary>
@@ -21,10 +19,12 @@ namespace belnetor.Mde.Next.Views
         private IconedEntry FilterEntry;
         private ListView ListFaBelegZeit;
 
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         public FaBelegZeitListPage()
         {
             InitializeComponent();
         }
+#endif
 
         /// <summary>
         /// Builds the whole page in code, so the template resources must be registered before the
@@ -268,10 +268,12 @@ namespace belnetor.Mde.Next.Views
             };
         }
 
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         private void ListFaBelegZeit_ItemSelected(object sender, SelectedItemChangedEventArgs e)
         {
             
         }
+#endif
 
     }
 }

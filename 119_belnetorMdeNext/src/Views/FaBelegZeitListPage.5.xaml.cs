@@ -4,13 +4,13 @@ using Xamarin.Forms.Xaml;
 namespace belnetor.Mde.Next.Views {
     
     
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class FaBelegZeitListPage : ContentPage {
         
         /// <summary>
         /// Builds one list row; returns object so it can serve as the factory of a DataTemplate,
         /// and each call yields a fresh ViewCell with its own labels.
         /// </summary>
+#if OTHER_VERSION // other version of LoadDataTemplate (built: FaBelegZeitListPage.4)
         private object LoadDataTemplate() {
             var belIdLabel = new Label {
                 FontSize = 18d,
@@ -57,6 +57,7 @@ namespace belnetor.Mde.Next.Views {
 
             return new ViewCell { View = stack };
         }
+#endif
 
         /// <summary>
         /// Page resources win over application resources; a key missing from both throws, and a

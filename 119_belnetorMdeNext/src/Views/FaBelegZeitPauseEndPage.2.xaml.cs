@@ -8,7 +8,6 @@ using belnetor.Mde.Next.ViewModels;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class FaBelegZeitPauseEndPage : ContentPage
     {
         private IconedEntry BelPos;

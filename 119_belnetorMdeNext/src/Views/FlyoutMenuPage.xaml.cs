@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Data.Models;
 using belnetor.Mde.Next.Data.Services;
 
 using System;

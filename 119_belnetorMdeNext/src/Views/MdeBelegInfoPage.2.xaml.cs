@@ -12,7 +12,6 @@ namespace belnetor.Mde.Next.Views
     using Xamarin.Forms.Xaml;
     using belnetor.Mde.Next.ViewModels;
     using belnetor.Mde.Next.Data;
-    using belnetor.Mde.Next.Common;
     using belnetor.Mde.Next.Resources;
 
     public partial class MdeBelegInfoPage : ContentPage

@@ -5,13 +5,14 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class MdeBelegInfoPage : ContentPage
     {
+#if OTHER_VERSION // repeat of a member built in another piece of this class
         public MdeBelegInfoPage()
         {
             InitializeComponent();
         }
+#endif
 
         /// <summary>
         /// Builds one list row in this order: the bold bundle heading, a two-by-two grid of

@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Data.Models;
 using belnetor.Mde.Next.ViewModels;
 using Newtonsoft.Json.Linq;
 using Xamarin.Forms;
@@ -6,7 +5,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class MdeBelegInfoPage : ContentPage
     {
         public MdeBelegInfoPage()

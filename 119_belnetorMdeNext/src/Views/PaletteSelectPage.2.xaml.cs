@@ -9,7 +9,6 @@ namespace belnetor.Mde.Next.Views
     using Xamarin.Forms.Internals;
     using Xamarin.Forms.Xaml;
 
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PaletteSelectPage : ContentPage
     {
         private IconedEntry FilterEntry;

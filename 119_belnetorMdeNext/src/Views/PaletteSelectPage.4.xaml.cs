@@ -1,10 +1,8 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using belnetor.Mde.Next.Models;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PaletteSelectPage : ContentPage
     {
         public PaletteSelectPage()

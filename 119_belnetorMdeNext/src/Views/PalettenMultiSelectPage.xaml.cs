@@ -5,7 +5,6 @@ using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using belnetor.Mde.Next.Behaviors;
 using belnetor.Mde.Next.Resources;
-using Xamarin.CommunityToolkit.Behaviors.Internals;
 using Xamarin.Essentials;
 
 namespace belnetor.Mde.Next.Views

@@ -3,7 +3,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PpsZeiterfassungBatchListPage : ContentPage
     {
         #region -------------------- Templates --------------------

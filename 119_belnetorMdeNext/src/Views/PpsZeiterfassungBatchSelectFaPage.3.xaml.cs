@@ -37,9 +37,9 @@ namespace belnetor.Mde.Next.Views {
                 if (label34.StyleId == null)
                     label34.StyleId = "icon";
                 stacklayout16.SetValue(StackLayout.SpacingProperty, 0.0);
-                stacklayout16.SetValue(Layout.PaddingProperty, new Thickness(0.0));
+                stacklayout16.SetValue(Xamarin.Forms.Layout.PaddingProperty, new Thickness(0.0));
                 stacklayout15.SetValue(StackLayout.OrientationProperty, StackOrientation.Horizontal);
-                stacklayout15.SetValue(Layout.PaddingProperty, new Thickness(0.0));
+                stacklayout15.SetValue(Xamarin.Forms.Layout.PaddingProperty, new Thickness(0.0));
                 stacklayout15.SetValue(View.MarginProperty, new Thickness(0.0));
                 stacklayout15.SetValue(StackLayout.SpacingProperty, 0.0);
                 view44.SetValue(View.MarginProperty, new Thickness(0.0));
@@ -50,11 +50,11 @@ namespace belnetor.Mde.Next.Views {
                 view44.SetValue(View.VerticalOptionsProperty, LayoutOptions.Fill);
                 stacklayout15.Children.Add(view44);
                 stacklayout14.SetValue(View.HorizontalOptionsProperty, LayoutOptions.FillAndExpand);
-                stacklayout14.SetValue(Layout.PaddingProperty, new Thickness(0.0));
+                stacklayout14.SetValue(Xamarin.Forms.Layout.PaddingProperty, new Thickness(0.0));
                 stacklayout14.SetValue(View.MarginProperty, new Thickness(0.0));
                 stacklayout14.SetValue(StackLayout.SpacingProperty, 0.0);
                 grid9.SetValue(View.HorizontalOptionsProperty, LayoutOptions.CenterAndExpand);
-                grid9.SetValue(Layout.PaddingProperty, new Thickness(12, 8, 12, 12));
+                grid9.SetValue(Xamarin.Forms.Layout.PaddingProperty, new Thickness(12, 8, 12, 12));
                 grid9.SetValue(View.MarginProperty, new Thickness(0.0));
                 grid9.SetValue(Grid.RowSpacingProperty, 0.0);
                 // Two fixed rows of 25 give the text block a constant height of 50 plus padding 8

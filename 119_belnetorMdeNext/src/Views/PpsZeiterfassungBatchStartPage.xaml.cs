@@ -2,7 +2,6 @@ using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde;
 

@@ -189,7 +189,7 @@ namespace belnetor.Mde.Next.Views
                     var menge = TextBarcode.FormatMengeCurrentCulture();
                     new MdeBaseViewModel().ShowSuccess(menge.GetValueOrDefault().ToString());
 
-                    BarCodeParser.Parse(TextBarcode);
+                    BarCodeParser.Parse(TextBarcode, null);
                     if (TextBarcode.Contains('\u001d'))
                         new MdeBaseViewModel().ShowError(
                             "Got it in Value");

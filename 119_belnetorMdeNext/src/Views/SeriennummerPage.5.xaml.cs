@@ -7,6 +7,5 @@ using belnetor.Mde.Next.ViewModels;
 namespace belnetor.Mde.Next.Views;
 
 
-[XamlCompilation(XamlCompilationOptions.Compile)]
 public partial class SeriennummerPage : ContentPage
 {}

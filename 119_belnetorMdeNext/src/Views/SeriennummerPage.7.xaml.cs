@@ -1,8 +1,4 @@
-using belnetor.Mde.Next.Base;
 using belnetor.Mde.Next.Behaviors;
-using belnetor.Mde.Next.Data.Core;
-using belnetor.Mde.Next.Extensions.Device;
-using belnetor.Mde.Next.Models;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.ViewModels;
 using Xamarin.Forms;
@@ -10,7 +6,6 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views
 {
-	[XamlCompilation(XamlCompilationOptions.Compile)]
 	public partial class SeriennummerPage : ContentPage
 	{
 		private DataTemplate CreateCaptionCellTemplate()

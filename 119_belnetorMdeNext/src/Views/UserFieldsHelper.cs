@@ -1,9 +1,8 @@
 using belnetor.Extensions.Data;
 using belnetor.Mde.Next.Builders;
+using belnetor.Mde.Next.Controls;
 using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Data.Services;
-using belnetor.Mde.Next.Data.Validators;
-using belnetor.Mde.Next.Extensions;
 using belnetor.Mde.Next.Resources;
 using belnetor.Mde.Next.Services;
 using belnetor.Mde.Next.ViewModels;
@@ -59,10 +58,10 @@ namespace belnetor.Mde.Next.Views
         /// Runs the init event for every shown field that has a definition, then builds the
         /// controls; nothing is built when none of the shown fields is defined.
         /// </summary>
-        public async Task InitUserFields(UserFieldAnzeigeModus userFieldAnzeigeModus, bool? readOnly)
+        public async Task InitUserFields(UserFieldAnzeigeModus userFieldAnzeigeModus, bool? readOnly = null)
         {
             UserFields2Show = MdeBelegartenData.GetDefinedUserFields(
-                _mdeBuilder._settingsService.LocalConnection,
+                _mdeBuilder._settingsService.LocalConnection, null,
                 _mdeBuilder._settingsService.Mandant,
                 _mdeBuilder.MdeBelegart.Kennzeichen,
                 _className, userFieldAnzeigeModus);
@@ -322,7 +321,7 @@ namespace belnetor.Mde.Next.Views
             {
                 var settingsService = _mdeBuilder._settingsService;
                 gruppen = GruppenData.GetGruppenValues(
-                    settingsService.LocalConnection,
+                    settingsService.LocalConnection, null,
                     settingsService.Mandant,
                     _className,
                     field.Field,

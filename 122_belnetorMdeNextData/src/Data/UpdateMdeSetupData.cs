@@ -19,7 +19,7 @@ namespace belnetor.Mde.Next.Data.Data
 
             // PostgreSQL has no table hint, so it is stripped there; the rest of the text is sent
             // unchanged.
-            if (conn.DBEngine() == DatabaseEngine.PostgreSQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 query = query.Replace("with (readuncommitted)", "");
 
             return conn.ExecuteScalar<string>(query, transaction: trans);
@@ -32,7 +32,7 @@ namespace belnetor.Mde.Next.Data.Data
             var query = "SELECT TOP(1) [File] FROM abaMdeGeraeteSetup with (readuncommitted) WHERE  (GueltigVon <= CONVERT(DATE, GETDATE()) AND (GueltigBis >= CONVERT(DATE, GETDATE())) OR GueltigBis IS NULL) " +
                       " AND (FileType='APK') ORDER BY GueltigBis DESC, Revision DESC";
 
-            if (conn.DBEngine() == DatabaseEngine.PostgreSQL)
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 query = query.Replace("with (readuncommitted)", "");
 
             return conn.ExecuteScalar<byte[]>(query, transaction: trans);

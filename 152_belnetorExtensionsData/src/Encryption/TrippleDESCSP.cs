@@ -14,8 +14,10 @@ namespace belnetor.Extensions.Data.Encryption
         // so that returning a string is reasonable. For encrypting
         // very large strings a Stream interface would be more appropriate
         // as well as chaining of the encryption and Base64 conversion
-        static readonly byte[] Key = Convert.FromBase64String("PLACEHOLDER_BASE64_KEY");
-        static readonly byte[] IV = Convert.FromBase64String("PLACEHOLDER_BASE64_IV");
+        // Key and IV are the deployment's own (Base64, 24 and 8 bytes), given by the environment
+        // variables BELNETOR_TRIPLEDES_KEY and BELNETOR_TRIPLEDES_IV.
+        static readonly byte[] Key = Convert.FromBase64String(Environment.GetEnvironmentVariable("BELNETOR_TRIPLEDES_KEY") ?? "PLACEHOLDER_BASE64_KEY");
+        static readonly byte[] IV = Convert.FromBase64String(Environment.GetEnvironmentVariable("BELNETOR_TRIPLEDES_IV") ?? "PLACEHOLDER_BASE64_IV");
 
         public static string EncryptText(string data)
         {

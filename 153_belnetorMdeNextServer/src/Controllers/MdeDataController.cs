@@ -159,6 +159,7 @@ public class MdeDataController : ControllerBase
     }
 
     [Route("clearerror/{connName}")]
+    [Route("~/api/clearerror/{connName}")]
     [AcceptVerbs("POST")]
     public IActionResult ClearError(string connName, [FromQuery] int sessionId, [FromQuery] string machineId, [FromQuery] long mdeBelId)
     {

@@ -70,7 +70,7 @@ namespace belnetor.MdeNext.Server.Controllers
 
 				var path = GetPath();
 
-				var extension = platform == Platform.WINDOWS.ToString() ? "*" + version + "*" + ".msixbundle" : "*" + version + "*" + ".apk";
+				var extension = string.Equals(platform, Platform.WINDOWS.ToString(), StringComparison.OrdinalIgnoreCase) ? "*" + version + "*" + ".msixbundle" : "*" + version + "*" + ".apk";
 				var file = Directory.GetFiles(path, extension).Select(c => Path.GetFileName(c)).FirstOrDefault();
 
 				if (string.IsNullOrWhiteSpace(file))
@@ -137,6 +137,26 @@ namespace belnetor.MdeNext.Server.Controllers
 		}
 
 
+		/// <summary>
+		/// Version of the newest Android app, called by the app as "api/update/GetVersionAPK/{connName}".
+		/// </summary>
+		[Route("GetVersionAPK/{connName}")]
+		[AcceptVerbs("GET")]
+		public IActionResult GetVersionAPK(string connName)
+		{
+			return GetLatestVersion(Platform.ANDROID.ToString());
+		}
+
+		/// <summary>
+		/// Download of the newest Android app, called by the app as "api/update/GetAPK/{connName}".
+		/// </summary>
+		[Route("GetAPK/{connName}")]
+		[AcceptVerbs("POST")]
+		public Task<IActionResult> GetAPK(string connName)
+		{
+			return GetVersion(Platform.ANDROID.ToString(), GetLatestVersionName(Platform.ANDROID.ToString()));
+		}
+
 		private static string GetMdeNextVersion()
 		{
 			return Assembly.GetExecutingAssembly().GetName().Version?.ToString() ?? "unbekannt";
@@ -146,7 +166,7 @@ namespace belnetor.MdeNext.Server.Controllers
 		{
 			var path = GetPath();
 
-			var extension = platform == Platform.WINDOWS.ToString() ? "*" + ".msixbundle" : "*" + ".apk";
+			var extension = string.Equals(platform, Platform.WINDOWS.ToString(), StringComparison.OrdinalIgnoreCase) ? "*" + ".msixbundle" : "*" + ".apk";
 			var files = Directory.GetFiles(path, extension).Select(c => Path.GetFileName(c)).OrderByDescending(c => c);
 			var list = new List<Version>();
 

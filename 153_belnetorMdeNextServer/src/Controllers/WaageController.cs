@@ -2,6 +2,7 @@ using Microsoft.AspNetCore.Mvc;
 using belnetor.Data;
 using System.Data;
 using belnetor.Waage;
+using belnetor.Waage.Core;
 
 namespace belnetor.MdeNext.Server.Controllers
 {
@@ -76,7 +77,7 @@ namespace belnetor.MdeNext.Server.Controllers
 
 				DataConnection dataConnection = _connectionsManager.GetDataConnection(request.ConnectionName);
 
-				Waage waage = WaageData.GetWaage(dataConnection.GetDbConnection(), dataConnection.User, dataConnection.ManId, request.WaageId);
+				belnetor.Waage.Core.Waage waage = WaageData.GetWaage(dataConnection.GetDbConnection(), dataConnection.User, dataConnection.ManId, request.WaageId);
 
 				if (waage == null)
 				{

@@ -1,6 +1,7 @@
 using Dapper;
 using System.Data;
 using belnetor.Waage;
+using belnetor.Waage.Core;
 
 namespace belnetor.MdeNext.Server.Controllers
 {
@@ -21,9 +22,9 @@ namespace belnetor.MdeNext.Server.Controllers
 			return conn.Query(sql, new { ManId = manId });
 		}
 
-		public static Waage GetWaage(IDbConnection conn, string user, short manId, int waageId)
+		public static belnetor.Waage.Core.Waage GetWaage(IDbConnection conn, string user, short manId, int waageId)
 		{
-			var waage = belnetor.Waage.WaageProviderFactory.GetWaage(user, conn, manId, waageId);
+			var waage = belnetor.Waage.Core.WaageProviderFactory.GetWaage(user, conn, manId, waageId);
 
 			return waage;
 		}
@@ -40,7 +41,7 @@ namespace belnetor.MdeNext.Server.Controllers
 				request.waageId = GetWaageId(conn, request.machineId);
 			}
 
-			Waage waage = GetWaage(conn, user, manId, request.waageId);
+			belnetor.Waage.Core.Waage waage = GetWaage(conn, user, manId, request.waageId);
 
 			if (waage == null)
 			{

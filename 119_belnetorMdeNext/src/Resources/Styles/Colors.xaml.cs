@@ -1,4 +1,3 @@
-using belnetor.Mde.Next.Models;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -1,0 +1,40 @@
+-- Tables of belnetor.Shared.Data (109)
+GO
+CREATE TABLE abaSeriennummern (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungId int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    Verfallsdatum datetime NULL,
+    Langtext varchar(max) NULL,
+    Charge varchar(255) NULL,
+    abaFreigabeStatus smallint NULL,
+    Timestamp rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungId, Seriennummer)
+)
+GO
+CREATE TABLE abaSeriennummernFreigabeStatusTracking (
+    Mandant smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Seriennummer varchar(255) NULL,
+    FreigabeStatusNeu smallint NULL,
+    StatusDatum datetime NULL,
+    FreigabeStatus smallint NULL
+)
+GO
+CREATE TABLE abaDruckJob (
+    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NULL,
+    Benutzer varchar(255) NULL,
+    Datum datetime NULL
+)
+GO
+CREATE TABLE abaDruckAppDesignerEinstellungen (
+    Mandant smallint NULL,
+    EtikettenTyp smallint NULL,
+    PartnerId varchar(255) NULL,
+    PackageId varchar(255) NULL,
+    GroupName varchar(255) NULL
+)
+GO

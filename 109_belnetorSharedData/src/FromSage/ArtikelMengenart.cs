@@ -1,0 +1,32 @@
+namespace belnetor.Shared.FromSage
+{
+    /// <summary>
+    /// Quantity kind of an article (values as belnetor.Data.ArtikelMengenart); aliases name the same kind.
+    /// </summary>
+    public enum ArtikelMengenart : short
+    {
+        Undefined = -1,
+        Basismenge = 0,
+        Basis = Basismenge,
+        BasisME = Basismenge,
+        Basismengeneinheit = Basismenge,
+        Basismaßeinheit = Basismenge,
+        Basiseinheit = Basismenge,
+        Verkaufsmenge = 1,
+        Verkauf = Verkaufsmenge,
+        VkMenge = Verkaufsmenge,
+        Verkaufsmengeneinheit = Verkaufsmenge,
+        Handel = Verkaufsmenge,
+        Handelsmenge = Verkaufsmenge,
+        Handelsmengeneinheit = Verkaufsmenge,
+        Verpackungsmenge = 2,
+        Verpackung = Verpackungsmenge,
+        VpMenge = Verpackungsmenge,
+        Verpackungseinheit = Verpackungsmenge,
+        Verpackungsmengeneinheit = Verpackungsmenge,
+        Lagermenge = 3,
+        Lager = Lagermenge,
+        Lagereinheit = Lagermenge,
+        Lagermengeneinheit = Lagermenge
+    }
+}

@@ -1,0 +1,52 @@
+namespace belnetor.Shared
+{
+    /// <summary>
+    /// Release state of a batch or serial number (column abaFreigabeStatus); aliases name the same state.
+    /// </summary>
+    public enum FreigabeStatus : short
+    {
+        Error = -1,
+        Unbekannt = 0,
+        Unknown = Unbekannt,
+        Unset = Unbekannt,
+        Gesperrt = 1,
+        Unbeprobt = 2,
+        Freigegeben = 3,
+        Frei = Freigegeben,
+        Sonderfreigabe = 4,
+        Warned = 5
+    }
+
+    /// <summary>
+    /// What to do with the release state of a batch or serial number.
+    /// </summary>
+    public enum FreigabeStatusCommand : short
+    {
+        Freigeben = 1,
+        Freigegeben = Freigeben,
+        Sperren = 2,
+        Gesperrt = Sperren,
+        Sonderfreigabe = 3,
+        FreigabeAufheben = 4,
+        SonderfreigabeAufheben = 5,
+        SonderfreigeBeprobt = 6,
+        Unbeprobt = 7,
+        Sperrgrund = 8
+    }
+
+    /// <summary>
+    /// How a stock booking changes the stock.
+    /// </summary>
+    public enum Lagerwirkung : short
+    {
+        BestandUnveraendert = 0,
+        Normal = BestandUnveraendert,
+        Lagerneutral = BestandUnveraendert,
+        Zugangsbuchung = 1,
+        Zugang = Zugangsbuchung,
+        Abgangsbuchung = 2,
+        Abgang = Abgangsbuchung,
+        Umbuchung = 3,
+        Virtuell = 4
+    }
+}

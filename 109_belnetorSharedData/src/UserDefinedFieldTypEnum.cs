@@ -1,0 +1,32 @@
+namespace belnetor.Shared.Data
+{
+    /// <summary>
+    /// Value type of a user-defined field (USysClassFields.Type). Aliases name the same type.
+    /// </summary>
+    public enum UserDefinedFieldTypEnum
+    {
+        None = 0,
+        Text = 1,
+        String = Text,
+        Integer = 2,
+        Int = Integer,
+        Short = Integer,
+        SmallInt = Integer,
+        LongInteger = 3,
+        Long = LongInteger,
+        Boolean = 4,
+        Bool = Boolean,
+        YesNo = Boolean,
+        Date = 5,
+        DateTime = Date,
+        Datum = Date,
+        Money = 6,
+        Decimal = Money,
+        Currency = Money,
+        Betrag = Money,
+        Numeric = 7,
+        Float = Numeric,
+        Fliesskomma = Numeric,
+        Memo = 8
+    }
+}

@@ -1,0 +1,20 @@
+namespace belnetor.Mde.Next
+{
+    /// <summary>Schritt der Zeitrückmeldung je Fertigungsauftrag.</summary>
+    public enum ZeitRmMode { New, Start, PauseOrEnd, Admin }
+
+    public enum ZeitErfassungMode { Start, Ruesten, Ende }
+
+    public enum PpsZeitSelectFaMode { Stammdaten, Erfasst, Mengenkorrektur, Ende }
+
+    public enum SeriennummernMode { Scannen, Suchen, Bestand, Erfasst }
+
+    public enum CollieErfassungMode { UnlimitedSelf, UnlimitedCharge, UnlimitedSeriennummer, Charge, Seriennummer }
+
+    public enum CollieErfassungMengeMode { Artikelbestand, Umrechnung }
+}
+
+namespace belnetor.Mde.Next.Views
+{
+    public enum BildMode { Position, Beleg, Artikel, Ladungsträger }
+}

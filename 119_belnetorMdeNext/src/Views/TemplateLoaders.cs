@@ -1,0 +1,133 @@
+using Xamarin.Forms;
+
+// The cell factories that the code-built InitializeComponent pieces (*.2.xaml.cs) name, joined
+// to the cell bodies that stand in the other pieces of the same page under other names; and the
+// fields parentValues/root that the XAML generator gives each template loader.
+namespace belnetor.Mde.Next.Views
+{
+    public partial class BelegPositionenPage
+    {
+        private sealed partial class ep { internal object[] parentValues; internal BelegPositionenPage root; }
+        private sealed partial class eu { internal object[] parentValues; internal BelegPositionenPage root; }
+
+        private object LoadOnlineProduktionHeaderPosition() => new ep { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
+        private object LoadOnlineProduktionEndePosition() => new ep { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
+        private object LoadKommStartPosition() => CreateKommissionierungStartTemplate().CreateContent();
+        private object LoadKommEndePosition() => CreateKommissionierungEndeTemplate().CreateContent();
+        private object LoadVerbundPosition() => CreateVerbundCell();
+        private object LoadVerbundEndePosition() => new eu { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
+        private object LoadStandardPosition() => CreatePositionCell();
+        private object LoadSollBelegPosition() => PositionDataTemplate().CreateContent();
+        private object LoadInventurLeerLagerplatzPosition() => CreatePositionCell();
+        private object LoadGroupHeader() => CreateCaptionTemplate().CreateContent();
+    }
+
+    public partial class BelegPositiondetailsPage
+    {
+        private sealed partial class eh { internal object[] parentValues; }
+    }
+
+    public partial class MdeBelegInfoPage
+    {
+        private sealed partial class jo { internal object[] parentValues; }
+    }
+
+    public partial class ErfassungColliPage
+    {
+        private sealed class ColliTemplateLoader
+        {
+            internal object[] parentValues;
+            internal ErfassungColliPage root;
+            internal object LoadDataTemplate() => new ga().LoadDataTemplate();
+        }
+    }
+
+    public partial class ArtikelMultiSelectPage
+    {
+        private sealed class ArtikelVariantenBestandTemplateLoader
+        {
+            internal object[] parentValues;
+            internal ArtikelMultiSelectPage root;
+            internal object LoadDataTemplate() => root.LoadDataTemplate();
+        }
+
+        private sealed class ArtikelBestandTemplateLoader
+        {
+            internal object[] parentValues;
+            internal ArtikelMultiSelectPage root;
+            internal object LoadDataTemplate() => new ArtikelItemTemplate().LoadDataTemplate();
+        }
+    }
+
+    public partial class SeriennummerPage
+    {
+        private sealed class kx
+        {
+            internal object[] parentValues;
+            internal SeriennummerPage root;
+            internal object LoadDataTemplate() => new SeriennummerCellTemplate().LoadDataTemplate();
+        }
+
+        private sealed class ky
+        {
+            internal object[] parentValues;
+            internal SeriennummerPage root;
+
+            internal object LoadDataTemplate()
+            {
+                var caption = new Label { FontAttributes = FontAttributes.Bold, Padding = new Thickness(16, 4) };
+                caption.SetBinding(Label.TextProperty, "Key");
+                return new ViewCell { View = caption };
+            }
+        }
+    }
+
+    public partial class FaBelegZeitListPage
+    {
+        private sealed class ContentTemplateStarted : ViewCell
+        {
+            public ContentTemplateStarted() => View = ((ViewCell)new ItemTemplateLoader().LoadDataTemplate()).View;
+        }
+
+        private sealed class ContentTemplatePaused : ViewCell
+        {
+            public ContentTemplatePaused() => View = ((ViewCell)new ItemTemplateLoader().LoadDataTemplate()).View;
+        }
+
+        private sealed class ContentTemplateNotStarted : ViewCell
+        {
+            public ContentTemplateNotStarted() => View = ((ViewCell)new ItemTemplateLoader().LoadDataTemplate()).View;
+        }
+    }
+
+    public partial class PpsZeiterfassungBatchListPage
+    {
+        private sealed class ArbeitsgangTemplateLoader
+        {
+            internal object[] parentValues;
+            internal PpsZeiterfassungBatchListPage root;
+            internal object LoadDataTemplate() => root.CreateBatchItemTemplate().CreateContent();
+        }
+
+        private sealed class RueckmeldungBatchTemplateLoader
+        {
+            internal object[] parentValues;
+            internal PpsZeiterfassungBatchListPage root;
+            internal object LoadDataTemplate() => new ItemTemplateLoader().LoadDataTemplate();
+        }
+    }
+
+    public partial class PpsZeiterfassungBatchSelectFaPage
+    {
+        private ListView list;
+        private sealed partial class kn { internal object[] parentValues; internal PpsZeiterfassungBatchSelectFaPage root; }
+        private sealed partial class ko { internal object[] parentValues; internal PpsZeiterfassungBatchSelectFaPage root; }
+    }
+
+    public partial class PaletteSelectPage
+    {
+        private object LoadVaterPaletteTemplate() => LoadPaletteItemTemplate();
+        private object LoadMischPaletteTemplate() => LoadPaletteItemTemplate();
+        private object LoadPalettePositionTemplate() => CreatePaletteItemTemplate().CreateContent();
+    }
+}

@@ -1,0 +1,93 @@
+// Stand-in for the Renlarex host: multi-user service with named semaphores (Renlarex.Core.MultiUser).
+// A semaphore held by one connection excludes every other connection of the process on the same database.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Renlarex.Core.MultiUser
+{
+    public enum SemaphoreLockMode
+    {
+        Lock = 0,
+        Exclusive = 1,
+        Shared = 2,
+        Wait = 3,
+        NoWait = 4
+    }
+
+    public class Semaphore : IDisposable
+    {
+        private readonly MultiUserServiceMain _owner;
+        internal Semaphore(MultiUserServiceMain owner, string name, string atom, SemaphoreLockMode mode, bool failed, string lockUser)
+        {
+            _owner = owner;
+            Name = name;
+            Atom = atom;
+            LockMode = mode;
+            Failed = failed;
+            LockUser = lockUser;
+        }
+
+        public string Name { get; }
+        public string Atom { get; }
+        public SemaphoreLockMode LockMode { get; }
+        /// <summary>True when another connection holds the semaphore; LockUser names it.</summary>
+        public bool Failed { get; }
+        public string LockUser { get; }
+        public bool Disposed { get; private set; }
+        internal int _ownerId;
+        internal string LockUserName;
+
+        public void Dispose()
+        {
+            if (Disposed) return;
+            Disposed = true;
+            if (!Failed) _owner.Release(this);
+        }
+    }
+
+    public class MultiUserServiceMain
+    {
+        private static readonly object Lock = new object();
+        private static readonly Dictionary<string, List<Semaphore>> Held = new Dictionary<string, List<Semaphore>>(StringComparer.OrdinalIgnoreCase);
+        private readonly string _database;
+
+        public MultiUserServiceMain(string database, int connectionId, string userName)
+        {
+            _database = database;
+            ConnectionId = connectionId;
+            UserName = userName;
+            Parameters = new Dictionary<string, object>();
+        }
+
+        public int ConnectionId { get; }
+        public string UserName { get; }
+        public Dictionary<string, object> Parameters { get; }
+
+        public Semaphore AquireSemaphore(string name, SemaphoreLockMode mode) => AquireSemaphore(name, string.Empty, mode);
+
+        public Semaphore AquireSemaphore(string name, string atom, SemaphoreLockMode mode = SemaphoreLockMode.Lock)
+        {
+            var key = _database + "|" + name + "|" + atom;
+            lock (Lock)
+            {
+                if (!Held.TryGetValue(key, out var holders)) Held[key] = holders = new List<Semaphore>();
+                var other = holders.FirstOrDefault(h => h._ownerId != ConnectionId && (mode != SemaphoreLockMode.Shared || h.LockMode != SemaphoreLockMode.Shared));
+                if (other != null)
+                    return new Semaphore(this, name, atom, mode, true, other.LockUserName);
+                var s = new Semaphore(this, name, atom, mode, false, null) { _ownerId = ConnectionId, LockUserName = UserName };
+                holders.Add(s);
+                return s;
+            }
+        }
+
+        internal void Release(Semaphore s)
+        {
+            var key = _database + "|" + s.Name + "|" + s.Atom;
+            lock (Lock)
+            {
+                if (Held.TryGetValue(key, out var holders)) holders.Remove(s);
+            }
+        }
+    }
+}

@@ -1,0 +1,31 @@
+// Stand-in for the Renlarex host: company settings (PropertyManager), read from KHKMandanten
+// (Mandant, Eigenschaft, Jahr 0, PartnerId '*').
+using System;
+using Renlarex.OfficeLine.Engine;
+
+namespace Renlarex.Core.Tools
+{
+    public class PropertyManager
+    {
+        private readonly Mandant _man;
+        public PropertyManager(Mandant man) { _man = man; }
+
+        public object GetValue(int id)
+        {
+            using (var cmd = _man.MainDevice.GenericConnection.Connection.CreateCommand())
+            {
+                cmd.Transaction = (System.Data.Common.DbTransaction)_man.MainDevice.GenericConnection.Transaction;
+                cmd.CommandText = "SELECT TOP 1 Wert FROM KHKMandanten WHERE Mandant = @m AND Eigenschaft = @e AND Jahr = 0 AND PartnerId = '*'";
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", _man.Id);
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "e", id);
+                var v = cmd.ExecuteScalar();
+                return v is DBNull ? null : v;
+            }
+        }
+
+        public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
+        public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));
+        public int GetIntValue(int id) => ConversionHelper.ToInt32(GetValue(id));
+        public bool GetBoolValue(int id) => ConversionHelper.ToBoolean(GetValue(id));
+    }
+}

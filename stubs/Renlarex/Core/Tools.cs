@@ -1,0 +1,79 @@
+// Stand-in for the Renlarex host: conversion helper and credentials (Renlarex.Core.Tools).
+using System;
+using System.Globalization;
+
+namespace Renlarex.Core.Tools
+{
+    public static class ConversionHelper
+    {
+        public static bool IsNullValue(object value) => value == null || value is DBNull;
+
+        private static bool IsEmpty(object value) => IsNullValue(value) || (value is string s && s.Trim().Length == 0);
+
+        public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);
+
+        public static bool ToBoolean(object value)
+        {
+            if (IsEmpty(value)) return false;
+            if (value is bool b) return b;
+            if (value is string s)
+            {
+                if (bool.TryParse(s.Trim(), out var pb)) return pb;
+                return double.TryParse(s, NumberStyles.Any, CultureInfo.InvariantCulture, out var d) && d != 0;
+            }
+            return Convert.ToDouble(value, CultureInfo.InvariantCulture) != 0;
+        }
+
+        /// <summary>The ERP stores booleans as smallint -1 (true) / 0 (false).</summary>
+        public static short ToDBBoolean(object value) => (short)(ToBoolean(value) ? -1 : 0);
+
+        public static short ToInt16(object value) => IsEmpty(value) ? (short)0 : (value is bool b ? (short)(b ? -1 : 0) : Convert.ToInt16(ToNumber(value), CultureInfo.InvariantCulture));
+        public static short ToShort(object value) => ToInt16(value);
+        public static int ToInt32(object value) => IsEmpty(value) ? 0 : (value is bool b ? (b ? -1 : 0) : Convert.ToInt32(ToNumber(value), CultureInfo.InvariantCulture));
+        public static long ToInt64(object value) => IsEmpty(value) ? 0 : Convert.ToInt64(ToNumber(value), CultureInfo.InvariantCulture);
+        public static byte ToByte(object value) => IsEmpty(value) ? (byte)0 : Convert.ToByte(ToNumber(value), CultureInfo.InvariantCulture);
+        public static decimal ToDecimal(object value) => IsEmpty(value) ? 0m : Convert.ToDecimal(ToNumber(value), CultureInfo.InvariantCulture);
+        public static double ToDouble(object value) => IsEmpty(value) ? 0d : Convert.ToDouble(ToNumber(value), CultureInfo.InvariantCulture);
+        public static float ToSingle(object value) => (float)ToDouble(value);
+
+        public static DateTime ToDateTime(object value)
+        {
+            if (IsEmpty(value)) return DateTime.MinValue;
+            if (value is DateTime d) return d;
+            if (value is double od) return DateTime.FromOADate(od);
+            var s = Convert.ToString(value, CultureInfo.InvariantCulture);
+            if (DateTime.TryParse(s, CultureInfo.CurrentCulture, DateTimeStyles.None, out var r)) return r;
+            return DateTime.Parse(s, CultureInfo.InvariantCulture);
+        }
+
+        public static object ReplaceNullByArgument(object value, object argument) => IsNullValue(value) ? argument : value;
+        public static object EmptyStringToNull(object value) => IsEmpty(value) ? null : value;
+        public static string EmptyStringToNull(string value) => string.IsNullOrEmpty(value) ? null : value;
+
+        // Numbers in text are read in the current culture first (as the host does), then invariant.
+        private static object ToNumber(object value)
+        {
+            if (!(value is string s)) return value;
+            s = s.Trim();
+            if (decimal.TryParse(s, NumberStyles.Any, CultureInfo.CurrentCulture, out var d)) return Math.Round(d, 10);
+            return decimal.Parse(s, NumberStyles.Any, CultureInfo.InvariantCulture);
+        }
+    }
+
+    public class NamePasswordCredential
+    {
+        public NamePasswordCredential(string name, string password)
+        {
+            Name = name;
+            Password = password;
+        }
+        public string Name { get; }
+        public string Password { get; }
+    }
+
+    public class SecureCredential
+    {
+        public SecureCredential(NamePasswordCredential credential) { Credential = credential; }
+        public NamePasswordCredential Credential { get; }
+    }
+}

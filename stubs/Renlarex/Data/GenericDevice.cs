@@ -1,0 +1,320 @@
+// Stand-in for the Renlarex host: the company database device (GenericDevice / MainDevice) and its generic
+// connection, commands, readers and lookups. The database is a SQLite file reached through the SQL Server
+// stand-in (stubs/SqlServer), so the project's T-SQL runs unchanged.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Globalization;
+using System.Text;
+using SqlServerStandIn;
+
+namespace Renlarex.OfficeLine.Data
+{
+    public enum GenericReaderBehaviour
+    {
+        Default = 0,
+        SingleRow = 1,
+        SingleResult = 2
+    }
+
+    /// <summary>The ADO.NET side of a device: the real connection and its open transaction.</summary>
+    public class ConnectionAdoNet
+    {
+        private readonly GenericConnection _owner;
+        internal ConnectionAdoNet(GenericConnection owner) { _owner = owner; }
+
+        public IDbConnection RealConnection => _owner.Connection;
+        public IDbTransaction RealTransaction => _owner.Transaction;
+
+        /// <summary>A new open connection on the same database (outside the device's transaction).</summary>
+        public IDbConnection CloneRealConnection()
+        {
+            var c = new TSqlConnection(_owner.Connection.ConnectionString);
+            c.Open();
+            return c;
+        }
+    }
+
+    public class GenericDevice : IDisposable
+    {
+        public GenericDevice(string databaseFile, string userName)
+        {
+            DatabaseFile = databaseFile;
+            UserName = userName;
+            GenericConnection = new GenericConnection(databaseFile);
+            ConnectionAdoNet = new ConnectionAdoNet(GenericConnection);
+        }
+
+        public string DatabaseFile { get; }
+        public string UserName { get; }
+        public GenericConnection GenericConnection { get; }
+        public ConnectionAdoNet ConnectionAdoNet { get; }
+        public GenericLookup Lookup => GenericConnection.Lookup;
+        public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
+        public string ConnectionSettings => GenericConnection.ConnectionSettings;
+
+        /// <summary>
+        /// The host sends statements over a second connection while this is set. A SQLite file has a single
+        /// writer, so the stand-in keeps using the main connection.
+        /// </summary>
+        public bool Use2ndConnection { get; set; }
+
+        /// <summary>
+        /// Next number ("TAN") of a counter, kept per counter name and company in the host table USysTan.
+        /// </summary>
+        public int GetTan(string name, short manId, int count = 1) => GetTan(GenericConnection.Connection, GenericConnection.Transaction, name, manId, count);
+
+        public static int GetTan(IDbConnection conn, IDbTransaction trans, string name, short manId, int count = 1)
+        {
+            using (var cmd = conn.CreateCommand())
+            {
+                cmd.Transaction = trans;
+                cmd.CommandText = "UPDATE USysTan SET Wert = Wert + @count WHERE Name = @name AND Mandant = @man; "
+                                  + "IF (@@ROWCOUNT = 0) BEGIN INSERT INTO USysTan (Name, Mandant, Wert) VALUES (@name, @man, @count) END; "
+                                  + "SELECT Wert FROM USysTan WHERE Name = @name AND Mandant = @man";
+                AddParameter(cmd, "count", count);
+                AddParameter(cmd, "name", name);
+                AddParameter(cmd, "man", manId);
+                // the first number of the reserved block
+                return Convert.ToInt32(cmd.ExecuteScalar(), CultureInfo.InvariantCulture) - count + 1;
+            }
+        }
+
+        internal static void AddParameter(IDbCommand cmd, string name, object value)
+        {
+            var p = cmd.CreateParameter();
+            p.ParameterName = name;
+            p.Value = value ?? DBNull.Value;
+            cmd.Parameters.Add(p);
+        }
+
+        public void Dispose() => GenericConnection.Dispose();
+    }
+
+    public interface IGenericCommand
+    {
+        string CommandText { get; set; }
+        void AppendInParameter(string name, Type type, object value);
+        void AppendOutParameter(string name, Type type);
+        object GetParameterValue(string name);
+        IDbCommand DbCommand { get; }
+        int ExecuteNonQuery();
+        IGenericReader ExecuteReader();
+        object ExecuteScalar();
+    }
+
+    public interface IGenericReader : IDataReader
+    {
+    }
+
+    public class GenericConnection : IDisposable
+    {
+        private DbTransaction _transaction;
+        private int _level;
+
+        public GenericConnection(string databaseFile)
+        {
+            Connection = new TSqlConnection("Data Source=" + databaseFile);
+            Connection.Open();
+            Lookup = new GenericLookup(this);
+            ConnectionSettings = databaseFile;
+        }
+
+        public TSqlConnection Connection { get; }
+        public IDbTransaction Transaction => _transaction;
+        public GenericLookup Lookup { get; }
+        public string ConnectionSettings { get; }
+        public int TransactionLevel => _level;
+        /// <summary>An inner level was rolled back: the outermost commit rolls back instead.</summary>
+        public bool PendingRollback { get; private set; }
+
+        public void BeginTransaction()
+        {
+            if (_level == 0)
+            {
+                _transaction = Connection.BeginTransaction();
+                PendingRollback = false;
+            }
+            _level++;
+        }
+
+        public void CommitTransaction()
+        {
+            if (_level == 0) return;
+            _level--;
+            if (_level > 0) return;
+            if (PendingRollback) _transaction.Rollback();
+            else _transaction.Commit();
+            _transaction = null;
+            PendingRollback = false;
+        }
+
+        public void RollbackTransaction()
+        {
+            if (_level == 0) return;
+            _level--;
+            PendingRollback = true;
+            if (_level > 0) return;
+            _transaction.Rollback();
+            _transaction = null;
+            PendingRollback = false;
+        }
+
+        public IGenericCommand CreateSqlStringCommand(string sql) => new GenericCommand(this, sql);
+        public IGenericCommand CreateSqlStringCommand(string sql, bool useTransaction) => new GenericCommand(this, sql);
+        public IGenericCommand CreateCommand(string sql) => new GenericCommand(this, sql);
+
+        internal IDbCommand NewCommand(string sql)
+        {
+            var cmd = Connection.CreateCommand();
+            cmd.CommandText = sql;
+            cmd.Transaction = _transaction;
+            return cmd;
+        }
+
+        public int ExecuteNonQuery(string sql) => NewCommand(sql).ExecuteNonQuery();
+        public int ExecuteNonQuery(string sql, bool useTransaction, bool ignoreErrors)
+        {
+            try { return ExecuteNonQuery(sql); }
+            catch (DbException) when (ignoreErrors) { return 0; }
+        }
+        public int ExecuteNonQuery(IGenericCommand cmd) => cmd.DbCommand.ExecuteNonQuery();
+        public bool TryExecuteNonQuery(string sql)
+        {
+            try { ExecuteNonQuery(sql); return true; }
+            catch (DbException) { return false; }
+        }
+
+        public IGenericReader ExecuteReader(string sql) => new GenericReader(NewCommand(sql).ExecuteReader());
+        public IGenericReader ExecuteReader(string sql, GenericReaderBehaviour behaviour) => ExecuteReader(sql);
+        public IGenericReader ExecuteReader(IGenericCommand cmd) => new GenericReader(cmd.DbCommand.ExecuteReader());
+        public IGenericReader ExecuteReader(IGenericCommand cmd, GenericReaderBehaviour behaviour) => ExecuteReader(cmd);
+
+        public object ExecuteScalar(string sql) => NewCommand(sql).ExecuteScalar();
+        public object ExecuteScalar(IGenericCommand cmd) => cmd.DbCommand.ExecuteScalar();
+
+        public void Dispose()
+        {
+            if (_transaction != null) { _transaction.Rollback(); _transaction = null; _level = 0; }
+            Connection.Dispose();
+        }
+    }
+
+    internal sealed class GenericCommand : IGenericCommand
+    {
+        private readonly GenericConnection _conn;
+        private readonly IDbCommand _cmd;
+
+        public GenericCommand(GenericConnection conn, string sql)
+        {
+            _conn = conn;
+            _cmd = conn.NewCommand(sql);
+        }
+
+        public string CommandText { get => _cmd.CommandText; set => _cmd.CommandText = value; }
+
+        public IDbCommand DbCommand
+        {
+            get
+            {
+                _cmd.Transaction = _conn.Transaction;
+                return _cmd;
+            }
+        }
+
+        public void AppendInParameter(string name, Type type, object value) => GenericDevice.AddParameter(_cmd, name.TrimStart('@'), value);
+
+        public void AppendOutParameter(string name, Type type)
+        {
+            GenericDevice.AddParameter(_cmd, name.TrimStart('@'), null);
+            ((IDataParameter)_cmd.Parameters[_cmd.Parameters.Count - 1]).Direction = ParameterDirection.Output;
+        }
+
+        public object GetParameterValue(string name)
+        {
+            foreach (IDataParameter p in _cmd.Parameters)
+                if (string.Equals(p.ParameterName.TrimStart('@'), name.TrimStart('@'), StringComparison.OrdinalIgnoreCase)) return p.Value;
+            return null;
+        }
+
+        public int ExecuteNonQuery() => DbCommand.ExecuteNonQuery();
+        public IGenericReader ExecuteReader() => new GenericReader(DbCommand.ExecuteReader());
+        public object ExecuteScalar() => DbCommand.ExecuteScalar();
+    }
+
+    internal sealed class GenericReader : IGenericReader
+    {
+        private readonly IDataReader _r;
+        public GenericReader(IDataReader r) { _r = r; }
+        public object this[int i] => _r[i];
+        public object this[string name] => _r[name];
+        public int Depth => _r.Depth;
+        public bool IsClosed => _r.IsClosed;
+        public int RecordsAffected => _r.RecordsAffected;
+        public int FieldCount => _r.FieldCount;
+        public void Close() => _r.Close();
+        public void Dispose() => _r.Dispose();
+        public bool GetBoolean(int i) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(_r.GetValue(i));
+        public byte GetByte(int i) => _r.GetByte(i);
+        public long GetBytes(int i, long fieldOffset, byte[] buffer, int bufferoffset, int length) => _r.GetBytes(i, fieldOffset, buffer, bufferoffset, length);
+        public char GetChar(int i) => _r.GetChar(i);
+        public long GetChars(int i, long fieldoffset, char[] buffer, int bufferoffset, int length) => _r.GetChars(i, fieldoffset, buffer, bufferoffset, length);
+        public IDataReader GetData(int i) => _r.GetData(i);
+        public string GetDataTypeName(int i) => _r.GetDataTypeName(i);
+        public DateTime GetDateTime(int i) => _r.GetDateTime(i);
+        public decimal GetDecimal(int i) => _r.GetDecimal(i);
+        public double GetDouble(int i) => _r.GetDouble(i);
+        public Type GetFieldType(int i) => _r.GetFieldType(i);
+        public float GetFloat(int i) => _r.GetFloat(i);
+        public Guid GetGuid(int i) => _r.GetGuid(i);
+        public short GetInt16(int i) => _r.GetInt16(i);
+        public int GetInt32(int i) => _r.GetInt32(i);
+        public long GetInt64(int i) => _r.GetInt64(i);
+        public string GetName(int i) => _r.GetName(i);
+        public int GetOrdinal(string name) => _r.GetOrdinal(name);
+        public DataTable GetSchemaTable() => _r.GetSchemaTable();
+        public string GetString(int i) => _r.GetString(i);
+        public object GetValue(int i) => _r.GetValue(i);
+        public int GetValues(object[] values) => _r.GetValues(values);
+        public bool IsDBNull(int i) => _r.IsDBNull(i);
+        public bool NextResult() => _r.NextResult();
+        public bool Read() => _r.Read();
+    }
+
+    /// <summary>Single-value lookups: SELECT field FROM table WHERE clause.</summary>
+    public class GenericLookup
+    {
+        private readonly GenericConnection _conn;
+        internal GenericLookup(GenericConnection conn) { _conn = conn; }
+
+        private static string Sql(string select, string table, string where)
+        {
+            var sb = new StringBuilder("SELECT TOP 1 ").Append(select).Append(" FROM ").Append(table);
+            if (!string.IsNullOrWhiteSpace(where)) sb.Append(" WHERE ").Append(where);
+            return sb.ToString();
+        }
+
+        public object GetValue(string field, string table, string where)
+        {
+            var v = _conn.NewCommand(Sql(field, table, where)).ExecuteScalar();
+            return v is DBNull ? null : v;
+        }
+
+        public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
+
+        public int RowCount(string field, string table, string where)
+        {
+            var sb = new StringBuilder("SELECT COUNT(").Append(string.IsNullOrWhiteSpace(field) ? "*" : field).Append(") FROM ").Append(table);
+            if (!string.IsNullOrWhiteSpace(where)) sb.Append(" WHERE ").Append(where);
+            return Convert.ToInt32(_conn.NewCommand(sb.ToString()).ExecuteScalar(), CultureInfo.InvariantCulture);
+        }
+
+        public string GetString(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where));
+        public int GetInt32(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where));
+        public short GetInt16(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where));
+        public bool GetBoolean(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where));
+        public decimal GetDecimal(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where));
+        public DateTime GetDateTime(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where));
+    }
+}

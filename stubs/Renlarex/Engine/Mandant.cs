@@ -1,0 +1,229 @@
+// Stand-in for the Renlarex host: application engine, session, company (Mandant), user, progress messages,
+// company properties and user-defined fields (Renlarex.OfficeLine.Engine). A session's database is a SQLite
+// file (see HostDatabase); opening a company fires the GARRITIX event vl_AfterOpenMandant.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using Renlarex.Core.MultiUser;
+using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Shared.Customizing;
+
+namespace Renlarex.OfficeLine.Engine
+{
+    public enum ApplicationToken
+    {
+        AddOn = 0,
+        Abf = 1,
+        Pelriro = 2
+    }
+
+    /// <summary>Maps a database name to its SQLite file.</summary>
+    public static class HostDatabase
+    {
+        /// <summary>A path to an existing file or one ending in .db is taken as it is; any other name is
+        /// &lt;name&gt;.db in the folder RENLAREX_DATA (default: the working directory).</summary>
+        public static string Resolve(string database)
+        {
+            if (string.IsNullOrWhiteSpace(database)) throw new ArgumentException("No database given.");
+            if (File.Exists(database) || database.EndsWith(".db", StringComparison.OrdinalIgnoreCase)) return Path.GetFullPath(database);
+            var dir = Environment.GetEnvironmentVariable("RENLAREX_DATA") ?? Environment.CurrentDirectory;
+            return Path.Combine(dir, database + ".db");
+        }
+    }
+
+    public static class ApplicationEngine
+    {
+        public static Session CreateSession(string database, ApplicationToken token, object options, NamePasswordCredential credential)
+            => new Session(HostDatabase.Resolve(database), token, credential);
+    }
+
+    public class Session : IDisposable
+    {
+        public Session(string databaseFile, ApplicationToken token, NamePasswordCredential credential)
+        {
+            if (!File.Exists(databaseFile)) throw new FileNotFoundException("Database not found: " + databaseFile, databaseFile);
+            DatabaseFile = databaseFile;
+            Token = token;
+            Credential = credential ?? new NamePasswordCredential(Environment.UserName, null);
+        }
+
+        public string DatabaseFile { get; }
+        public ApplicationToken Token { get; }
+        public NamePasswordCredential Credential { get; }
+        public bool IsDisposed { get; private set; }
+
+        /// <summary>Opens company <paramref name="id"/>: the user must exist in USysSecurityUser and the
+        /// company in ELBELORMandanten.</summary>
+        public Mandant CreateMandant(short id)
+        {
+            var device = new GenericDevice(DatabaseFile, Credential.Name);
+            try
+            {
+                if (device.Lookup.RowCount("*", "USysSecurityUser", "UserName = '" + Credential.Name.Replace("'", "''") + "'") == 0)
+                    throw new UnauthorizedAccessException("Login failed for user '" + Credential.Name + "'.");
+                if (device.Lookup.RowCount("*", "ELBELORMandanten", "Mandant = " + id.ToString(CultureInfo.InvariantCulture)) == 0)
+                    throw new InvalidOperationException("Mandant " + id + " is not defined in " + DatabaseFile + ".");
+            }
+            catch
+            {
+                device.Dispose();
+                throw;
+            }
+            var man = new Mandant(this, id, device);
+            GarritixDefinitionManager.Fire(new GARRITIXContextAfterOpenMandant(man));
+            return man;
+        }
+
+        public void Dispose() => IsDisposed = true;
+    }
+
+    public class MandantBase : IDisposable
+    {
+        protected MandantBase(short id, GenericDevice device, string userName)
+        {
+            Id = id;
+            MainDevice = device;
+            MultiUserServiceMain = new MultiUserServiceMain(device.DatabaseFile, GenericDevice.GetTan(device.GenericConnection.Connection, null, "USysConnectionId", 0), userName);
+        }
+
+        public short Id { get; }
+        public GenericDevice MainDevice { get; }
+        public GenericDevice GlobalDevice => MainDevice;
+        public MultiUserServiceMain MultiUserServiceMain { get; }
+        public bool IsDisposed { get; private set; }
+
+        public virtual void Dispose()
+        {
+            if (IsDisposed) return;
+            IsDisposed = true;
+            MainDevice.Dispose();
+        }
+    }
+
+    public class Mandant : MandantBase
+    {
+        public Mandant(Session session, short id, GenericDevice device) : base(id, device, session.Credential.Name)
+        {
+            ParentSession = session;
+            Credential = session.Credential;
+            Benutzer = new Benutzer(this, session.Credential.Name);
+            PropertyManager = new PropertyManager(this);
+        }
+
+        public Session ParentSession { get; }
+        public NamePasswordCredential Credential { get; }
+        public Benutzer Benutzer { get; }
+        public ParameterBag ParameterBag { get; } = new ParameterBag();
+        public PropertyManager PropertyManager { get; }
+        public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
+    }
+
+    public class Benutzer
+    {
+        private readonly Dictionary<string, object> _preferences = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        public Benutzer(Mandant mandant, string name)
+        {
+            Mandant = mandant;
+            Name = name;
+        }
+
+        public Mandant Mandant { get; }
+        public string Name { get; }
+        public object GetPreference(string key, object defaultValue = null) => _preferences.TryGetValue(key, out var v) ? v : defaultValue;
+        public void SetPreference(string key, object value) => _preferences[key] = value;
+    }
+
+    /// <summary>Progress and status messages of a running job: the stand-in writes them to the console.</summary>
+    public class Message
+    {
+        public static readonly List<string> Log = new List<string>();
+        public int MeterValue { get; private set; }
+        public string MeterText { get; private set; }
+        public string Status { get; private set; }
+
+        private static void Write(string line)
+        {
+            lock (Log) Log.Add(line);
+            Console.WriteLine(line);
+        }
+
+        public void DoMeterInit(string text) => DoMeterInit(text, 0);
+        public void DoMeterInit(string text, int max)
+        {
+            MeterText = text;
+            MeterValue = 0;
+            Write("[meter] " + text);
+        }
+        public void DoMeterUpdate() => DoMeterUpdate(null);
+        public void DoMeterUpdate(string text)
+        {
+            MeterValue++;
+            Write("[meter " + MeterValue + "] " + (text ?? MeterText));
+        }
+        public void DoMeterRemove()
+        {
+            Write("[meter done] " + MeterText);
+            MeterText = null;
+        }
+        public void DoStatusSet(string text)
+        {
+            Status = text;
+            Write("[status] " + text);
+        }
+        public void DoStatusReset() => Status = null;
+    }
+
+    public class GarritixContextEngine : IGarritixContext
+    {
+        public GarritixContextEngine(Mandant mandant, GarritixDefinitionManager.GarritixListId listId)
+        {
+            Mandant = mandant;
+            ListId = listId;
+        }
+
+        public Mandant Mandant { get; }
+        public GarritixDefinitionManager.GarritixListId ListId { get; }
+        public string Listname => ListId.ToString();
+        public bool Cancel { get; set; }
+        public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
+        public ParameterBag Bag { get; set; } = new ParameterBag();
+        public ParameterBag ParameterBag => Bag;
+    }
+
+    public class GARRITIXContextAfterOpenMandant : GarritixContextEngine
+    {
+        public GARRITIXContextAfterOpenMandant(Mandant mandant) : base(mandant, GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant) { }
+    }
+
+    public class UserDefinedField
+    {
+        public UserDefinedField(string name, string caption, int size, bool readOnly, object type, bool nullable, string defaultValue)
+        {
+            Name = name;
+            Caption = caption;
+            Size = size;
+            Readonly = readOnly;
+            FieldType = type;
+            Nullable = nullable;
+            DefaultValue = defaultValue;
+        }
+
+        public string Name { get; }
+        public string Caption { get; }
+        public int Size { get; }
+        public bool Readonly { get; }
+        public object FieldType { get; }
+        public bool Nullable { get; }
+        public string DefaultValue { get; }
+        public object Value { get; set; }
+    }
+
+    public class UserDefinedFieldCollection : List<UserDefinedField>
+    {
+        public UserDefinedField this[string name] => Find(f => string.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase));
+    }
+}

@@ -1,0 +1,142 @@
+// Stand-in for the Renlarex host: the RealTimeData (AppDesigner) plug-in bases the host calls — macros
+// (MacroProcessBase), application library calls (AppLibraryExecuteBase), client library calls
+// (ClientLibraryExecuteBase) — and their named parameters. The host runner (stubs/RenlarexHost) starts them.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.Shared.RealTimeData.Common;
+
+namespace Renlarex.Shared.RealTimeData.Common
+{
+    public enum DataTypeSimple
+    {
+        String = 0,
+        Text = String,
+        LocaleNeutralString = String,
+        Password = String,
+        Integer = 1,
+        Int = Integer,
+        Int32 = Integer,
+        Int16 = Integer,
+        Long = 2,
+        Decimal = 3,
+        Double = 4,
+        Number = Double,
+        Boolean = 5,
+        Bool = Boolean,
+        DateTime = 6,
+        Date = DateTime
+    }
+
+    public class NamedParameter
+    {
+        public NamedParameter(string name, object value) : this(name, value, DataTypeSimple.String) { }
+
+        public NamedParameter(string name, object value, DataTypeSimple dataType)
+        {
+            Name = name;
+            Value = value;
+            DataType = dataType;
+        }
+
+        public string Name { get; set; }
+        public object Value { get; set; }
+        public DataTypeSimple DataType { get; set; }
+
+        public override string ToString() => Name + "=" + Value;
+    }
+
+    public class NamedParameters : List<NamedParameter>
+    {
+        /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
+        public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
+
+        public void SetParameter(string name, object value)
+        {
+            var p = TryGetItem(name);
+            if (p == null) Add(new NamedParameter(name, value));
+            else p.Value = value;
+        }
+    }
+
+    /// <summary>What the host knows of the call: user, application date and year.</summary>
+    public class RealTimeDataContext
+    {
+        public RealTimeDataContext(Mandant mandant)
+        {
+            CurrentUser = mandant?.Benutzer?.Name;
+            ApplicationDate = DateTime.Today;
+            ApplicationYear = (short)DateTime.Today.Year;
+        }
+
+        public string CurrentUser { get; set; }
+        public DateTime ApplicationDate { get; set; }
+        public short ApplicationYear { get; set; }
+    }
+}
+
+namespace Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess
+{
+    public abstract class MacroProcessBase
+    {
+        protected Mandant Mandant { get; private set; }
+        protected RealTimeDataContext Context { get; private set; }
+        protected virtual string Name => GetType().Name;
+
+        protected virtual void Prepare() { }
+
+        protected abstract NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage);
+
+        /// <summary>The host's start of the macro: Prepare, then Execute with the parameters.</summary>
+        public NamedParameters Run(Mandant mandant, NamedParameters parameters, out bool cancel, out string cancelMessage)
+        {
+            Mandant = mandant;
+            Context = new RealTimeDataContext(mandant);
+            cancel = false;
+            cancelMessage = null;
+            Prepare();
+            return Execute(parameters ?? new NamedParameters(), ref cancel, ref cancelMessage);
+        }
+
+        public string MacroName => Name;
+    }
+}
+
+namespace Renlarex.OfficeLine.Engine
+{
+    public abstract class AppLibraryExecuteBase
+    {
+        protected Mandant Mandant { get; private set; }
+        protected string FunctionName { get; private set; }
+        protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        protected abstract string Execute();
+
+        /// <summary>The host's start of the call: the function name selects what the library does.</summary>
+        public string Run(Mandant mandant, string functionName)
+        {
+            Mandant = mandant;
+            FunctionName = functionName;
+            return Execute();
+        }
+    }
+}
+
+namespace Renlarex.OfficeLine.Shared.ClientActions
+{
+    public abstract class ClientLibraryExecuteBase
+    {
+        protected Mandant Mandant { get; private set; }
+        protected string FunctionName { get; private set; }
+
+        protected abstract string Execute();
+
+        public string Run(Mandant mandant, string functionName)
+        {
+            Mandant = mandant;
+            FunctionName = functionName;
+            return Execute();
+        }
+    }
+}

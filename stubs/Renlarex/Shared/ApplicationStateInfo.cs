@@ -1,0 +1,99 @@
+// Stand-in for the Renlarex host: the host's error/warning list (ApplicationStateInfo) and its items.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Renlarex.OfficeLine.Shared
+{
+    public enum ApplicationStateSeverity
+    {
+        Information = 0,
+        Warning = 1,
+        Error = 2
+    }
+
+    public class ApplicationStateInfoItem
+    {
+        public ApplicationStateInfoItem() : this(ApplicationStateSeverity.Error) { }
+        public ApplicationStateInfoItem(ApplicationStateSeverity severity) { Severity = severity; }
+        public ApplicationStateInfoItem(int number, string description, string source) : this(ApplicationStateSeverity.Error)
+        {
+            Number = number;
+            Description = description;
+            Source = source;
+        }
+        public ApplicationStateInfoItem(int number, string description, string source, ApplicationStateSeverity severity) : this(number, description, source)
+        {
+            Severity = severity;
+        }
+
+        public int Number { get; set; }
+        public string Description { get; set; }
+        public string Detail { get; set; }
+        public string Source { get; set; }
+        public ApplicationStateSeverity Severity { get; set; }
+
+        public override string ToString() => (Severity == ApplicationStateSeverity.Error ? "" : Severity + ": ") + Description;
+    }
+
+    public class ApplicationStateInfo : IEnumerable<ApplicationStateInfoItem>
+    {
+        private readonly List<ApplicationStateInfoItem> _items = new List<ApplicationStateInfoItem>();
+
+        /// <summary>Put in front of every description added afterwards.</summary>
+        public string ParentErrorPrefix { get; set; }
+
+        public int Count => _items.Count;
+        public int NumberOfErrors => _items.Count(i => i.Severity == ApplicationStateSeverity.Error);
+        public int NumberOfWarnings => _items.Count(i => i.Severity == ApplicationStateSeverity.Warning);
+        public ApplicationStateInfoItem this[int index] => _items[index];
+
+        public void Add(ApplicationStateInfoItem item)
+        {
+            if (!string.IsNullOrEmpty(ParentErrorPrefix)) item.Description = ParentErrorPrefix + item.Description;
+            _items.Add(item);
+        }
+
+        public void AddRange(IEnumerable<ApplicationStateInfoItem> items)
+        {
+            foreach (var i in items.ToList()) Add(i);
+        }
+
+        public ApplicationStateInfoItem AppendError(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Error);
+        public ApplicationStateInfoItem AppendErrorWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Error);
+        public ApplicationStateInfoItem AppendWarning(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Warning);
+        public ApplicationStateInfoItem AppendWarningWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Warning);
+        public ApplicationStateInfoItem AppendInformation(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Information);
+
+        public ApplicationStateInfoItem AppendException(Exception ex)
+        {
+            var item = Append(25020, ex.Message, ex.Source, ApplicationStateSeverity.Error);
+            item.Detail = ex.ToString();
+            return item;
+        }
+
+        private ApplicationStateInfoItem Append(int number, string description, string source, ApplicationStateSeverity severity)
+        {
+            var item = new ApplicationStateInfoItem(number, description, source, severity);
+            Add(item);
+            return item;
+        }
+
+        public void CopyTo(ApplicationStateInfo target)
+        {
+            foreach (var i in _items) target._items.Add(i);
+        }
+
+        public void Clear() => _items.Clear();
+
+        public string GetDescriptionSummary() => string.Join(Environment.NewLine, _items.Select(i => i.Description));
+        public string GetErrorsDescriptionSummary() => string.Join(Environment.NewLine, _items.Where(i => i.Severity == ApplicationStateSeverity.Error).Select(i => i.Description));
+        public string GetWarningsDescriptionSummary() => string.Join(Environment.NewLine, _items.Where(i => i.Severity == ApplicationStateSeverity.Warning).Select(i => i.Description));
+
+        public IEnumerator<ApplicationStateInfoItem> GetEnumerator() => _items.GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator() => _items.GetEnumerator();
+
+        public override string ToString() => GetDescriptionSummary();
+    }
+}

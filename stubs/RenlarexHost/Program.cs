@@ -1,0 +1,323 @@
+// Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
+//   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
+//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
+//                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Shared.ClientActions;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
+using Renlarex.Settings.OfficeLine.ConfigurationService;
+using Renlarex.Shared.RealTimeData.Common;
+using SqlServerStandIn;
+
+namespace RenlarexHost
+{
+    public static class Program
+    {
+        public static int Main(string[] args)
+        {
+            string db = "renlarex.db", user = HostSession.DefaultUser;
+            short mandant = 1;
+            var seeds = new List<string>();
+            var plugins = new List<string>();
+            var rest = new List<string>();
+            for (int i = 0; i < args.Length; i++)
+            {
+                switch (args[i])
+                {
+                    case "--db": db = args[++i]; break;
+                    case "--mandant": mandant = short.Parse(args[++i], CultureInfo.InvariantCulture); break;
+                    case "--user": user = args[++i]; break;
+                    case "--seed": seeds.Add(args[++i]); break;
+                    case "--plugin": plugins.Add(args[++i]); break;
+                    case "--config":
+                        var kv = args[++i];
+                        int eq = kv.IndexOf('='), bs = kv.LastIndexOf('\\', eq < 0 ? kv.Length - 1 : eq);
+                        ConfigurationAccess.CurrentUserConfig.SetValue(bs < 0 ? string.Empty : kv.Substring(0, bs), kv.Substring(bs + 1, eq - bs - 1), kv.Substring(eq + 1));
+                        break;
+                    default: rest.Add(args[i]); break;
+                }
+            }
+            if (rest.Count == 0)
+            {
+                Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
+                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
+                return 2;
+            }
+
+            try
+            {
+                var assemblies = HostSession.LoadPlugins(plugins);
+                if (rest[0] == "list")
+                {
+                    List(assemblies);
+                    return 0;
+                }
+
+                db = Path.GetFullPath(db);
+                if (!File.Exists(db))
+                    foreach (var e in HostSession.CreateDatabase(db, mandant, user)) Console.Error.WriteLine("schema: " + e);
+                HostSession.Seed(db, seeds);
+
+                var before = Snapshot.Take(db);
+                var man = ApplicationEngine.CreateSession(db, ApplicationToken.AddOn, null, new Renlarex.Core.Tools.NamePasswordCredential(user, string.Empty)).CreateMandant(mandant);
+                int rc = 0;
+                using (man)
+                {
+                    Console.WriteLine("Mandant " + man.Id + " opened on " + db + " as " + man.Benutzer.Name);
+                    var cmdArgs = rest.Skip(1).ToList();
+                    switch (rest[0])
+                    {
+                        case "open": break;
+                        case "garritix": rc = FireGarritix(man, cmdArgs); break;
+                        case "macro": rc = RunMacro(man, assemblies, cmdArgs); break;
+                        case "call": rc = RunCall(man, assemblies, cmdArgs); break;
+                        case "invoke": rc = Invoke(man, cmdArgs); break;
+                        case "sql": rc = Sql(man, string.Join(" ", cmdArgs)); break;
+                        default: Console.Error.WriteLine("unknown command " + rest[0]); return 2;
+                    }
+                    if (man.ApplicationStateInfo.Count > 0) Console.WriteLine("Messages:\n" + man.ApplicationStateInfo.GetDescriptionSummary());
+                }
+                Snapshot.Take(db).PrintChanges(before);
+                return rc;
+            }
+            catch (Exception ex)
+            {
+                Console.Error.WriteLine("error: " + (ex is TargetInvocationException && ex.InnerException != null ? ex.InnerException : ex));
+                return 1;
+            }
+        }
+
+        private static Dictionary<string, string> Pairs(IEnumerable<string> args) =>
+            args.Where(a => a.Contains("=")).ToDictionary(a => a.Substring(0, a.IndexOf('=')), a => a.Substring(a.IndexOf('=') + 1), StringComparer.OrdinalIgnoreCase);
+
+        private static void List(List<Assembly> assemblies)
+        {
+            foreach (var asm in assemblies)
+            {
+                Console.WriteLine(asm.GetName().Name);
+                foreach (var t in HostSession.Types(asm).Where(t => t.IsClass && !t.IsAbstract).OrderBy(t => t.FullName))
+                {
+                    if (typeof(IGarritixCallback).IsAssignableFrom(t))
+                        Console.WriteLine("  GARRITIX handler   " + t.FullName + "  (registered with GarritixDefinitionManager; Entry gets every list id: garritix <ListId>)");
+                    else if (typeof(MacroProcessBase).IsAssignableFrom(t))
+                        Console.WriteLine("  macro              " + MacroName(t) + "  (" + t.FullName + "; macro " + MacroName(t) + ")");
+                    else if (typeof(AppLibraryExecuteBase).IsAssignableFrom(t))
+                        Console.WriteLine("  AppLibrary call    " + t.FullName + "  (call " + t.Name + " <FunctionName>)");
+                    else if (typeof(ClientLibraryExecuteBase).IsAssignableFrom(t))
+                        Console.WriteLine("  client library     " + t.FullName + "  (call " + t.Name + " <FunctionName>)");
+                    else if (BaseNames(t).Contains("DataServiceBase"))
+                        Console.WriteLine("  data service       " + t.FullName + "  (DataServiceBase)");
+                    else if (BaseNames(t).Contains("BusinessProcessBase"))
+                        Console.WriteLine("  business process   " + t.FullName + "  (BusinessProcessBase)");
+                }
+            }
+        }
+
+        private static IEnumerable<string> BaseNames(Type t)
+        {
+            for (var b = t.BaseType; b != null; b = b.BaseType) yield return b.Name;
+        }
+
+        private static string MacroName(Type t)
+        {
+            try { return ((MacroProcessBase)Activator.CreateInstance(t)).MacroName; }
+            catch (Exception) { return t.Name; }
+        }
+
+        private static int FireGarritix(Mandant man, List<string> args)
+        {
+            var id = GarritixDefinitionManager.ParseListId(args[0]);
+            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man) : new GarritixContextEngine(man, id);
+            foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
+            var ok = GarritixDefinitionManager.Fire(ctx);
+            Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
+            if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
+            return ok ? 0 : 3;
+        }
+
+        private static IEnumerable<Type> Find(List<Assembly> assemblies, Type baseType) =>
+            assemblies.SelectMany(HostSession.Types).Where(t => t.IsClass && !t.IsAbstract && baseType.IsAssignableFrom(t));
+
+        private static int RunMacro(Mandant man, List<Assembly> assemblies, List<string> args)
+        {
+            var type = Find(assemblies, typeof(MacroProcessBase)).FirstOrDefault(t => string.Equals(MacroName(t), args[0], StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase))
+                       ?? throw new ArgumentException("no macro " + args[0]);
+            var prms = new NamedParameters();
+            prms.AddRange(Pairs(args.Skip(1)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+            var result = ((MacroProcessBase)Activator.CreateInstance(type)).Run(man, prms, out var cancel, out var msg);
+            Console.WriteLine("macro " + args[0] + (cancel ? " cancelled: " + msg : " done"));
+            foreach (var p in result ?? new NamedParameters()) Console.WriteLine("  " + p.Name + " = " + p.Value);
+            return cancel ? 3 : 0;
+        }
+
+        private static int RunCall(Mandant man, List<Assembly> assemblies, List<string> args)
+        {
+            var type = assemblies.SelectMany(HostSession.Types).FirstOrDefault(t => !t.IsAbstract && (t.Name == args[0] || t.FullName == args[0])
+                                     && (typeof(AppLibraryExecuteBase).IsAssignableFrom(t) || typeof(ClientLibraryExecuteBase).IsAssignableFrom(t)))
+                       ?? throw new ArgumentException("no AppLibrary call " + args[0]);
+            var function = args.Count > 1 ? args[1] : string.Empty;
+            var obj = Activator.CreateInstance(type);
+            var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
+            Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
+            return 0;
+        }
+
+        /// <summary>Calls a public static method: Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
+        /// open company's; the others take the command-line arguments in order.</summary>
+        private static int Invoke(Mandant man, List<string> args)
+        {
+            int dot = args[0].LastIndexOf('.');
+            var typeName = args[0].Substring(0, dot);
+            var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
+                       ?? throw new ArgumentException("no type " + typeName);
+            var values = args.Skip(1).ToList();
+            var errors = new ApplicationStateInfo();
+            var prop = type.GetProperty(args[0].Substring(dot + 1), BindingFlags.Public | BindingFlags.Static);
+            if (prop != null && values.Count == 0)
+            {
+                Console.WriteLine(args[0] + " = " + Show(prop.GetValue(null)));
+                return 0;
+            }
+            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static).Where(m => m.Name == args[0].Substring(dot + 1)))
+            {
+                var ps = m.GetParameters();
+                bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
+                var own = ps.Where(p => !IsHostParameter(p.ParameterType) && !p.IsDefined(typeof(ParamArrayAttribute), false)).ToList();
+                int required = own.Count(p => !p.IsOptional);
+                if (values.Count < required || (values.Count > own.Count && !hasParams)) continue;
+                int next = 0;
+                var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                                          : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
+                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
+                var result = m.Invoke(null, call);
+                Console.WriteLine(args[0] + " = " + Show(result));
+                if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
+                return 0;
+            }
+            throw new ArgumentException("no static method " + args[0] + " taking " + values.Count + " argument(s)");
+        }
+
+        private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
+                                                       || t == typeof(Benutzer) || t == typeof(GenericDevice);
+
+        private static object HostValue(Mandant man, Type t, ApplicationStateInfo errors)
+        {
+            if (t == typeof(Mandant)) return man;
+            if (t == typeof(IDbConnection)) return man.MainDevice.ConnectionAdoNet.RealConnection;
+            if (t == typeof(IDbTransaction)) return man.MainDevice.ConnectionAdoNet.RealTransaction;
+            if (t == typeof(ApplicationStateInfo)) return errors;
+            if (t == typeof(Benutzer)) return man.Benutzer;
+            if (t == typeof(GenericDevice)) return man.MainDevice;
+            return null;
+        }
+
+        private static object Convert(string s, Type t)
+        {
+            if (t == typeof(string)) return s;
+            if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
+            if (t.IsEnum) return Enum.Parse(t, s, true);
+            if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
+            if (s.StartsWith("{") && s.EndsWith("}"))
+            {
+                // an object: {Property=value;Property=value}
+                var obj = Activator.CreateInstance(t);
+                foreach (var kv in Pairs(s.Substring(1, s.Length - 2).Split(';')))
+                {
+                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(t.Name + " has no property " + kv.Key);
+                    pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                }
+                return obj;
+            }
+            return System.Convert.ChangeType(s, Nullable.GetUnderlyingType(t) ?? t, CultureInfo.InvariantCulture);
+        }
+
+        private static string Show(object o)
+        {
+            if (o == null) return "null";
+            if (o is string s) return "\"" + s + "\"";
+            if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
+            if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
+            if (o.GetType().IsClass && o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true)
+                return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
+                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))) + "}";
+            return System.Convert.ToString(o, CultureInfo.InvariantCulture);
+        }
+
+        private static int Sql(Mandant man, string sql)
+        {
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.CommandText = sql;
+                using (var r = cmd.ExecuteReader())
+                {
+                    if (r.FieldCount > 0) Console.WriteLine(string.Join(" | ", Enumerable.Range(0, r.FieldCount).Select(r.GetName)));
+                    while (r.Read())
+                        Console.WriteLine(string.Join(" | ", Enumerable.Range(0, r.FieldCount).Select(i => Show(r.IsDBNull(i) ? null : r.GetValue(i)))));
+                }
+            }
+            return 0;
+        }
+    }
+
+    /// <summary>The rows of every table, to show what a run wrote.</summary>
+    internal sealed class Snapshot
+    {
+        private readonly Dictionary<string, List<string>> _rows = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
+
+        public static Snapshot Take(string db)
+        {
+            var s = new Snapshot();
+            using (var conn = new TSqlConnection("Data Source=" + db))
+            {
+                conn.Open();
+                var tables = new List<string>();
+                using (var cmd = conn.Inner.CreateCommand())
+                {
+                    cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%' AND name NOT LIKE '\\_\\_%' ESCAPE '\\' ORDER BY name";
+                    using (var r = cmd.ExecuteReader()) while (r.Read()) tables.Add(r.GetString(0));
+                }
+                foreach (var t in tables)
+                {
+                    var rows = new List<string>();
+                    using (var cmd = conn.Inner.CreateCommand())
+                    {
+                        cmd.CommandText = "SELECT * FROM [" + t + "] LIMIT 20000";
+                        using (var r = cmd.ExecuteReader())
+                            while (r.Read())
+                                rows.Add(string.Join(", ", Enumerable.Range(0, r.FieldCount).Where(i => !r.IsDBNull(i)).Select(i => r.GetName(i) + "=" + Value(r.GetValue(i)))));
+                    }
+                    s._rows[t] = rows;
+                }
+            }
+            return s;
+        }
+
+        private static string Value(object v) => v is byte[] b ? "0x" + BitConverter.ToString(b).Replace("-", "") : System.Convert.ToString(v, CultureInfo.InvariantCulture);
+
+        public void PrintChanges(Snapshot before)
+        {
+            var lines = new List<string>();
+            foreach (var kv in _rows)
+            {
+                before._rows.TryGetValue(kv.Key, out var old);
+                old = old ?? new List<string>();
+                // the connection counter the host draws on every company opening is left out
+                bool Shown(string r) => !(kv.Key == "USysTan" && r.StartsWith("Name=USysConnectionId,", StringComparison.Ordinal));
+                foreach (var r in old.Except(kv.Value).Where(Shown)) lines.Add("  - " + kv.Key + ": " + r);
+                foreach (var r in kv.Value.Except(old).Where(Shown)) lines.Add("  + " + kv.Key + ": " + r);
+            }
+            Console.WriteLine(lines.Count == 0 ? "Rows written: none" : "Rows written:\n" + string.Join("\n", lines));
+        }
+    }
+}

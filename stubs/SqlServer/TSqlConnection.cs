@@ -1,0 +1,161 @@
+// Stand-in for Microsoft SQL Server: a DbConnection on a SQLite file that accepts the project's T-SQL.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Globalization;
+using Microsoft.Data.Sqlite;
+
+namespace SqlServerStandIn
+{
+    public sealed class TSqlConnection : DbConnection
+    {
+        private static readonly object InitLock = new object();
+        private static bool _initialized;
+        private readonly SqliteConnection _inner;
+        private TSqlTransaction _transaction;
+
+        /// <summary>connectionString: a SQLite connection string ("Data Source=file.db") or a plain file path.</summary>
+        public TSqlConnection(string connectionString)
+        {
+            Init();
+            _inner = new SqliteConnection(ToSqlite(connectionString));
+        }
+
+        public TSqlConnection() : this("Data Source=:memory:") { }
+
+        public static void Init()
+        {
+            lock (InitLock)
+            {
+                if (_initialized) return;
+                SQLitePCL.Batteries_V2.Init();
+                _initialized = true;
+            }
+        }
+
+        private static string ToSqlite(string cs)
+        {
+            if (string.IsNullOrEmpty(cs)) return "";
+            var b = new SqliteConnectionStringBuilder(cs.Contains("=") ? cs : "Data Source=" + cs);
+            // without pooling a closed connection releases the file (and the WAL is written back) as on a server
+            if (!cs.Contains("Pooling")) b.Pooling = false;
+            return b.ToString();
+        }
+
+        public SqliteConnection Inner => _inner;
+        internal SqliteTransaction InnerTransaction => _transaction?.Inner;
+
+        public override string ConnectionString
+        {
+            get => _inner.ConnectionString;
+            set => _inner.ConnectionString = ToSqlite(value);
+        }
+        public override string Database => _inner.Database;
+        public override string DataSource => _inner.DataSource;
+        public override string ServerVersion => "SQLite " + _inner.ServerVersion;
+        public override ConnectionState State => _inner.State;
+        public override void ChangeDatabase(string databaseName) { }
+
+        public override void Open()
+        {
+            _inner.Open();
+            _inner.DefaultTimeout = 60;
+            using (var cmd = _inner.CreateCommand())
+            {
+                cmd.CommandText = "PRAGMA journal_mode=WAL; PRAGMA busy_timeout=60000; "
+                                  + "CREATE TABLE IF NOT EXISTS __dbts (v INTEGER NOT NULL); INSERT INTO __dbts SELECT 1000 WHERE NOT EXISTS (SELECT 1 FROM __dbts);";
+                cmd.ExecuteNonQuery();
+            }
+            SqlServerFunctions.Register(_inner);
+            LoadFunctions();
+        }
+
+        /// <summary>Inline table functions of the file, by name.</summary>
+        internal Dictionary<string, TSqlProcedure> TableFunctions { get; } = new Dictionary<string, TSqlProcedure>(StringComparer.OrdinalIgnoreCase);
+
+        /// <summary>Registers the file's scalar T-SQL functions with SQLite and notes its table functions.</summary>
+        internal void LoadFunctions()
+        {
+            TableFunctions.Clear();
+            foreach (var fn in TSqlProcedures.LoadFunctions(this))
+            {
+                if (fn.IsTable)
+                {
+                    TableFunctions[fn.Name] = fn;
+                    continue;
+                }
+                var f = fn;
+                _inner.CreateFunction(f.Name, (object[] args) => SqlServerFunctions.ToSqlite(CallFunction(f, args)), false);
+            }
+        }
+
+        private object CallFunction(TSqlProcedure fn, object[] args)
+        {
+            using (var cmd = new TSqlCommand(fn.Body, this))
+            {
+                for (int i = 0; i < fn.Parameters.Count; i++)
+                    cmd.Parameters.Add(new SqliteParameter("@" + fn.Parameters[i].Name, i < args.Length && args[i] != null ? args[i] : DBNull.Value));
+                cmd.ExecuteNonQuery();
+                return cmd.ReturnValue;
+            }
+        }
+
+        public override void Close()
+        {
+            _transaction = null;
+            _inner.Close();
+        }
+
+        protected override DbTransaction BeginDbTransaction(IsolationLevel isolationLevel)
+        {
+            // SQLite knows Serializable and ReadUncommitted (shared cache only); any other level runs as Serializable.
+            var level = isolationLevel == IsolationLevel.ReadUncommitted ? IsolationLevel.ReadUncommitted : IsolationLevel.Serializable;
+            _transaction = new TSqlTransaction(this, _inner.BeginTransaction(level));
+            return _transaction;
+        }
+
+        internal void TransactionEnded(TSqlTransaction t)
+        {
+            if (_transaction == t) _transaction = null;
+        }
+
+        protected override DbCommand CreateDbCommand() => new TSqlCommand { Connection = this };
+
+        /// <summary>Registers a scalar SQL function (e.g. a database function the schema scripts would create).</summary>
+        public void RegisterFunction(string name, Func<object[], object> function)
+        {
+            _inner.CreateFunction(name, (object[] args) => SqlServerFunctions.ToSqlite(function(args)), false);
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing) _inner.Dispose();
+            base.Dispose(disposing);
+        }
+
+        public override string ToString() => string.Format(CultureInfo.InvariantCulture, "TSqlConnection({0})", _inner.DataSource);
+    }
+
+    public sealed class TSqlTransaction : DbTransaction
+    {
+        private readonly TSqlConnection _connection;
+        internal SqliteTransaction Inner { get; }
+
+        internal TSqlTransaction(TSqlConnection connection, SqliteTransaction inner)
+        {
+            _connection = connection;
+            Inner = inner;
+        }
+
+        protected override DbConnection DbConnection => _connection;
+        public override IsolationLevel IsolationLevel => Inner.IsolationLevel;
+        public override void Commit() { Inner.Commit(); _connection.TransactionEnded(this); }
+        public override void Rollback() { Inner.Rollback(); _connection.TransactionEnded(this); }
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing) { Inner.Dispose(); _connection.TransactionEnded(this); }
+            base.Dispose(disposing);
+        }
+    }
+}

@@ -1,0 +1,63 @@
+using System;
+using System.Globalization;
+using belnetor.Extensions.Data;
+using belnetor.Mde.Next.Data;
+using Xunit;
+
+namespace MdeNextAppData.Tests
+{
+    public class DataRulesTests
+    {
+        [Fact]
+        public void Gs1_scan_gives_article_batch_with_expiry_and_quantity()
+        {
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            var result = BarCodeParser.Parse("0104012345678901" + "17251231" + "10ABC123\u001d" + "3712", null);
+
+            var pos = result.GetBarcodeScannPosition();
+
+            Assert.Equal("04012345678901", pos.Artikelnummer);
+            Assert.Equal("ABC123", pos.Charge.Charge);
+            Assert.Equal(new DateTime(2025, 12, 31), pos.Charge.MHD);
+            Assert.Equal(12m, pos.Menge);
+        }
+
+        [Fact]
+        public void Bare_18_digit_number_is_an_sscc_and_a_lone_batch_is_no_result()
+        {
+            Assert.Equal("340123450000000017", BarCodeParser.Parse("340123450000000017", null)[BarCodeParser.SSCC]);
+            Assert.Empty(BarCodeParser.Parse("10ABC", null));
+        }
+
+        static ArtikelItem Artikel(short modus)
+        {
+            var art = new ArtikelItem { UserDefinedFields = new UserDefinedFieldsCollection("Artikel") };
+            void Add(string f, object v) => art.UserDefinedFields.Add(new UserDefinedField { Field = f, Value = v });
+            Add("USER_VerweildauerModus", modus);
+            Add("USER_VerweildauerHersteller", 10);
+            Add("USER_VerweildauerZentrallager", 5);
+            Add("USER_VerweildauerVerkaufsstelle", 3);
+            Add("USER_VerweildauerEndverbraucher", 2);
+            return art;
+        }
+
+        [Fact]
+        public void Last_delivery_date_adds_dwell_days_to_production_or_subtracts_them_from_expiry()
+        {
+            var made = new DateTime(2025, 1, 1); var expires = new DateTime(2025, 6, 30);
+
+            Assert.Equal(made.AddDays(15), RestlaufzeitCalculator.GetLastLieferdate(RestlaufzeitMode.VerweildauerZentrallager, Artikel((short)VerweildauerModus.Verweildauer), made, expires));
+            Assert.Equal(expires.AddDays(-20), RestlaufzeitCalculator.GetLastLieferdate(RestlaufzeitMode.VerweildauerEndverbraucher, Artikel((short)VerweildauerModus.Restlaufzeit), made, expires));
+            Assert.Equal(expires, RestlaufzeitCalculator.GetLastLieferdate(RestlaufzeitMode.Verfallsdatum, null, made, expires));
+        }
+
+        [Fact]
+        public void Packaging_unit_counts_in_sales_units_and_missing_units_fall_back_to_base()
+        {
+            var calc = new MengenCalculator("Stk", 0, null, null, null, "Krt", 6, 0, "Pal", 4, 0);
+
+            Assert.Equal(48m, calc.GetMengeBasis(2, belnetor.Extensions.Data.FromSage.ArtikelMengenart.VerkaufsVerpackung));
+            Assert.Equal("Stk", calc.GetMengenItem(belnetor.Extensions.Data.FromSage.ArtikelMengenart.Lager).Me);
+        }
+    }
+}

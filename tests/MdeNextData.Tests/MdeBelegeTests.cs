@@ -1,0 +1,77 @@
+using belnetor.Data;
+using belnetor.MdeNext.Data;
+using Dapper;
+
+namespace MdeNextData.Tests;
+
+public class MdeBelegeTests
+{
+    private static MdeBeleg SeedTarget(System.Data.IDbConnection conn)
+    {
+        conn.Execute(@"insert into abaMdeBelege (Mandant, SessionID, MachineID, MdeBelID, MdeBelegkennzeichen, IstSollBeleg, IstVerarbeitet, SperrStatus, InBearbeitung)
+                       values (1, 0, 'SERVER', 100, 'WE', -1, 0, 1, 'anna')");
+        conn.Execute(@"insert into abaMdeBelegePositionen (Mandant, SessionID, MachineID, MdeBelID, MdeBelPosID, Artikelnummer, MengeBasis)
+                       values (1, 0, 'SERVER', 100, 1, 'A-1', 5)");
+        conn.Execute(@"insert into abaMdeBelegePositionen (Mandant, SessionID, MachineID, MdeBelID, MdeBelPosID, Artikelnummer, MengeBasis)
+                       values (1, 0, 'SERVER', 100, 2, 'A-2', 3)");
+        var beleg = new MdeBeleg
+        {
+            Mandant = 1, SessionID = 7, MachineID = "MDE1", MdeBelegkennzeichen = "WE", Bearbeiter = "anna", MdeErfasser = "anna",
+            ReferenzMachineId = "SERVER", ReferenzSessionId = 0, ReferenzMdeBelId = 100,
+        };
+        beleg.Positionen.Add(new MdeBelegPosition { MdeBelPosID = 1, Artikelnummer = "A-1", MengeBasis = 5, SollbelegBelPosId = 1 });
+        return beleg;
+    }
+
+    [Fact]
+    public void Save_SaveAndDone_ClosesTheTargetDocumentAndReleasesIt()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        var beleg = SeedTarget(conn);
+
+        MdeBelegeData.Save(conn, null, beleg, SollBelegUpdateMode.SaveAndDone, SollBelegSperrMode.Beleg);
+
+        using var check = db.Open();
+        var target = check.QuerySingle("select IstVerarbeitet, IstBearbeitet, SperrStatus, InBearbeitung from abaMdeBelege where MdeBelID = 100");
+        Assert.Equal(-1, (int)target.IstVerarbeitet);
+        Assert.Equal(-1, (int)target.IstBearbeitet);
+        Assert.Equal(0, (int)target.SperrStatus);
+        Assert.Null(target.InBearbeitung);
+        Assert.Equal(1, check.ExecuteScalar<int>("select ZielbelegDrucken from abaMdeBelege where MachineID = 'MDE1'"));
+        Assert.Equal(1, check.ExecuteScalar<int>("select count(*) from abaMdeBelegePositionen where MachineID = 'MDE1'"));
+    }
+
+    [Fact]
+    public void Save_PositionLock_StampsOnlyTheAssignedTargetPositions_AndKeepsTheTargetOpen()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        var beleg = SeedTarget(conn);
+
+        MdeBelegeData.Save(conn, null, beleg, SollBelegUpdateMode.Save, SollBelegSperrMode.Position);
+
+        using var check = db.Open();
+        Assert.Equal(0, check.ExecuteScalar<int>("select IstVerarbeitet from abaMdeBelege where MdeBelID = 100"));
+        Assert.Equal(new[] { "anna", null }, check.Query<string>("select BearbeitetVon from abaMdeBelegePositionen where MdeBelID = 100 order by MdeBelPosID"));
+    }
+
+    [Fact]
+    public void UserDefinedFields_AreWrittenAndReadWithTheEntity()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        Database.Run(conn, @"alter table abaMdeBelege add USER_Lieferschein varchar(50) null
+GO
+insert into USysClassFields (Class, Field, Type, Nullable) values ('MDE-Beleg', 'USER_Lieferschein', 10, -1)");
+        UserDefinedFieldsProvider.ResetCache();
+        var beleg = new MdeBeleg { Mandant = 1, SessionID = 1, MachineID = "MDE1", MdeBelID = 5, MdeBelegkennzeichen = "WE" };
+        beleg.UserDefinedFields = UserDefinedFieldsProvider.Get(conn, null, beleg.UserDefinedFieldsClassName);
+        beleg.UserDefinedFields["user_lieferschein"].Value = "LS-4711";
+
+        conn.Insert(null, beleg);
+
+        var read = conn.SelectFirstOrDefault<MdeBeleg>(null, "MachineID = @MachineID and MdeBelID = @MdeBelID", new { MachineID = "MDE1", MdeBelID = 5L });
+        Assert.Equal("LS-4711", read.UserDefinedFields["USER_Lieferschein"].GetString());
+    }
+}

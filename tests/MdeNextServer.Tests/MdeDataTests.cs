@@ -1,0 +1,28 @@
+using System.Net.Http.Json;
+
+namespace MdeNextServer.Tests;
+
+[Collection("server")]
+public class MdeDataTests(ServerFixture server)
+{
+    [Fact]
+    public async Task A_captured_document_is_saved_and_a_device_of_another_minor_version_is_warned()
+    {
+        var beleg = new
+        {
+            Mandant = 1, MachineID = "DEV1", SessionID = 7, MdeBelID = 5005L, MdeBelegkennzeichen = "WE", MdeBelegart = "Wareneingang",
+            Empfaenger = "70001", MdeErfasser = "mde1", Bearbeiter = "mde1", IstSollBeleg = 0, MdeGeraeteVersion = "1.5.0",
+            Positionen = new[] { new { Mandant = 1, MdeBelPosID = 1, Artikelnummer = "A-100", AuspraegungID = 0, Menge = 3m, MengeBasis = 3m, LagerPlatzID = 10 } }
+        };
+        (await server.Client.PostAsJsonAsync($"api/MdeData/savebeleg/{ServerFixture.Conn}?mode=0&sperrMode=0", beleg)).EnsureSuccessStatusCode();
+
+        using var conn = server.Connection.GetDbConnection();
+        conn.Open();
+        using var cmd = conn.CreateCommand();
+        cmd.CommandText = "select MdeWarnungen from abaMdeBelege where MachineID = 'DEV1' and MdeBelID = 5005";
+        // The server is 1.0.x, the device 1.5.x.
+        Assert.Contains("Geräte-Version 1.5", (string)cmd.ExecuteScalar());
+        cmd.CommandText = "select Menge from abaMdeBelegePositionen where MachineID = 'DEV1' and MdeBelID = 5005 and MdeBelPosID = 1";
+        Assert.Equal(3m, Convert.ToDecimal(cmd.ExecuteScalar()));
+    }
+}
