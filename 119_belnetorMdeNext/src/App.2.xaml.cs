@@ -70,6 +70,8 @@ namespace belnetor.Mde.Next
             Resources.Add("Produktion", Color.FromRgb(173, 182, 255));
             Resources.Add("QS", Color.FromRgb(186, 214, 229));
             Resources.Add("BDE", Color.FromRgb(251, 204, 209));
+            // separator colour of lists (MdeBelegInfoPage)
+            Resources.Add("LineColor", Color.FromRgb(212, 225, 252));
         }
 
         private void AddStyles()
@@ -92,6 +94,8 @@ namespace belnetor.Mde.Next
             Style entryStyle = new Style(typeof(Entry));
             entryStyle.Setters.Add(new Setter { Property = Entry.FontFamilyProperty, Value = "Roboto" });
             Resources.Add(entryStyle);
+
+            Resources.Add("IsNotNullOrEmptyConverter", new Xamarin.CommunityToolkit.Converters.IsNotNullOrEmptyConverter());
         }
 
         /// <summary>

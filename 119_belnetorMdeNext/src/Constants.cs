@@ -8,12 +8,21 @@ namespace belnetor.Mde.Next
 		/// Positions booked against article units; these are the types accepted in that group, and
 		/// each group holds its types as a fixed array.
 		/// </summary>
+#if OTHER_VERSION // position types of another app (textile/production kinds); this version's article line is MdePositionsType.Artikel
 		public static MdePositionsType[] PosTypesArtVe { get; } = new MdePositionsType[] {  MdePositionsType.Artikelbeleg, MdePositionsType.Ausschuss, MdePositionsType.Faulstapel, MdePositionsType.ZusaetzlicheArbeitszeit, MdePositionsType.Maschinenlos, MdePositionsType.Nacharbeit, MdePositionsType.Tuchentnahme, MdePositionsType.Zuschnitt };
 		public static MdePositionsType[] PosTypesArtVeInv { get; } = new MdePositionsType[] { MdePositionsType.ArtVerInvent };
+#else
+		public static MdePositionsType[] PosTypesArtVe { get; } = new MdePositionsType[] { MdePositionsType.Artikel };
+		public static MdePositionsType[] PosTypesArtVeInv { get; } = new MdePositionsType[] { MdePositionsType.Artikel };
+#endif
 #if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls PosTypesSetZiellagerplatz
 		public static MdePositionsType[] PosTypesSetZiellagerplatz { get; } = new MdePositionsType[] { MdePositionsType.SetZiellagerplatz };
 #endif
+#if OTHER_VERSION // MdePositionsType.NoSelection exists nowhere; the lines without an article are Titel, Zwischensumme and Text
 		public static MdePositionsType[] PosTypesNoSelection { get; } = new MdePositionsType[] { MdePositionsType.NoSelection };
+#else
+		public static MdePositionsType[] PosTypesNoSelection { get; } = new MdePositionsType[] { MdePositionsType.Titel, MdePositionsType.Zwischensumme, MdePositionsType.Text };
+#endif
 
 		/// <summary>
 		/// Numeric kinds of production feedback, kept as short constants rather than an enum so

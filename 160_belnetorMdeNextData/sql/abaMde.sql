@@ -1,12 +1,13 @@
 -- Tables of the MDE add-on (aba*) that 160 belnetor.MdeNext.Data reads and writes (MdeNext server).
 -- Plainest form: the columns the entity classes and statements use; key columns as the [Key] properties.
--- T-SQL for SQL Server; statements separated by GO lines. Tables the app syncs (122 SyncItemsDefinition) carry the
--- rowversion column [Timestamp] that the incremental sync (117) filters on.
+-- T-SQL for SQL Server; statements separated by GO lines. Tables the app reads from its synced database (122) carry
+-- the rowversion column [Timestamp] that the incremental sync (117) filters on.
 
 CREATE TABLE abaAiSchema (
     AiSchemaID int NOT NULL,
     Bezeichnung varchar(255) NULL,
     IstStandard smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (AiSchemaID)
 )
 GO
@@ -27,6 +28,7 @@ CREATE TABLE abaAiSchemaDetails (
     Aenderbar smallint NULL,
     Cache smallint NULL,
     Format varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (AiSchemaID, AI)
 )
 GO
@@ -35,6 +37,7 @@ CREATE TABLE abaAiSchemaDetailsHerkunft (
     HerkunftID int NOT NULL,
     Typ int NULL,
     Wert varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (HerkunftID)
 )
 GO
@@ -54,6 +57,7 @@ CREATE TABLE abaAktiveChargen (
     FaBelID int NULL,
     AuspraegungID int NULL,
     RecordId int NOT NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (RecordId)
 )
 GO
@@ -69,6 +73,7 @@ CREATE TABLE abaAnalysenMerkmale (
     ComboBoxSource varchar(255) NULL,
     Nullable smallint NULL,
     Aktiv smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, MerkmalID)
 )
 GO
@@ -90,6 +95,7 @@ CREATE TABLE abaArtikelAnalysenMerkmale (
     AuspraegungID int NOT NULL,
     AnzeigeIndex smallint NULL,
     Aktiv smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, Artikelnummer, MerkmalID, AuspraegungID)
 )
 GO
@@ -125,6 +131,7 @@ CREATE TABLE abaArtikelLadungstraeger (
     Ladungstraeger varchar(255) NOT NULL,
     AnzahlFaktor int NULL,
     Berechnungsart smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, AuspraegungID, Typ, Artikelnummer, Ladungstraeger)
 )
 GO
@@ -132,6 +139,7 @@ GO
 CREATE TABLE abaDictionary (
     ID int NOT NULL,
     Ausdruck varchar(255) NOT NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (ID, Ausdruck)
 )
 GO
@@ -140,6 +148,7 @@ CREATE TABLE abaDictionaryLanguages (
     AusdruckID int NOT NULL,
     Sprache varchar(255) NOT NULL,
     Uebersetzung varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (AusdruckID, Sprache)
 )
 GO
@@ -182,6 +191,7 @@ CREATE TABLE abaMdeArbeitsplaetze (
     Arbeitsplatz varchar(255) NOT NULL,
     Matchcode varchar(255) NULL,
     Aktiv smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, Arbeitsplatz)
 )
 GO
@@ -312,6 +322,7 @@ CREATE TABLE abaMdeBelegartenAnzeigeGruppen (
     SymbolTyp smallint NULL,
     AnzeigeIndex smallint NULL,
     Aktiv int NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (ID, Mandant)
 )
 GO
@@ -338,7 +349,8 @@ CREATE TABLE abaMdeBelegartenEvents (
     Event varchar(255) NULL,
     Parameter varchar(255) NULL,
     StoredProcedure varchar(255) NULL,
-    Aktiv smallint NULL
+    Aktiv smallint NULL,
+    [Timestamp] rowversion
 )
 GO
 
@@ -358,6 +370,7 @@ CREATE TABLE abaMdeBelegartenEventsSQL (
     Aktiv int NULL,
     MessageAudioDateiName varchar(255) NULL,
     Kennzeichen varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (EventID)
 )
 GO
@@ -501,7 +514,8 @@ CREATE TABLE abaMdeBelegeBilder (
     MachineID varchar(255) NULL,
     Bild varbinary(max) NULL,
     BildTyp smallint NULL,
-    BildText varchar(max) NULL
+    BildText varchar(max) NULL,
+    [Timestamp] rowversion
 )
 GO
 
@@ -579,6 +593,7 @@ CREATE TABLE abaMdeBelegePositionen (
     BearbeitetVon varchar(255) NULL,
     FarbeIdHex varchar(255) NULL,
     ScanValue varchar(255) NULL,
+    MdeWarnungen varchar(max) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID)
 )
@@ -595,6 +610,7 @@ CREATE TABLE abaMdeBelegePositionenLadungstraeger (
     Anzahl int NULL,
     Gewicht decimal(21,8) NULL,
     MachineID varchar(255) NOT NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, Ladungstraeger, Typ, MachineID)
 )
 GO
@@ -622,6 +638,7 @@ CREATE TABLE abaMdeBelegePositionenReferenz (
     IstVerarbeitet smallint NULL,
     ReferenzBelPosStID int NOT NULL,
     MachineID varchar(255) NOT NULL,
+    MdeWarnungen varchar(max) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )
@@ -641,6 +658,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzCh (
     MachineID varchar(255) NOT NULL,
     Charge varchar(255) NULL,
     ChargeExtern varchar(255) NULL,
+    MdeWarnungen varchar(max) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosChID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )
@@ -673,6 +691,8 @@ CREATE TABLE abaMdeBelegePositionenReferenzChAnalysen (
     ToleranzAbsolutMaxDate datetime NULL,
     IstwertDate datetime NULL,
     MachineID varchar(255) NOT NULL,
+    MdeFehler varchar(max) NULL,
+    MdeWarnungen varchar(max) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosChID, ReferenzBelPosID, AnalyseID, ReferenzBelPosStID, MachineID)
 )
@@ -694,6 +714,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzCollis (
     StID int NULL,
     GRAI varchar(255) NULL,
     Menge decimal(21,8) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, MachineID, ReferenzBelPosStID, ReferenzColliID)
 )
 GO
@@ -724,6 +745,8 @@ CREATE TABLE abaMdeBelegePositionenReferenzPal (
     AnzahlIEKartonProLage int NULL,
     BatchId varchar(255) NULL,
     MachineID varchar(255) NOT NULL,
+    MdeFehler varchar(max) NULL,
+    MdeWarnungen varchar(max) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )
@@ -741,6 +764,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzPalCollis (
     ReferenzBelPosStID int NOT NULL,
     Menge decimal(21,8) NULL,
     GRAI varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, MdeBelPosPalColliID, ReferenzBelPosID, MachineID, ReferenzBelPosStID)
 )
 GO
@@ -758,6 +782,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzSn (
     Verfallsdatum datetime NULL,
     Tag varchar(255) NULL,
     ReferenzBelPosStID int NOT NULL,
+    MdeWarnungen varchar(max) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosSnID, ReferenzBelPosID, MachineID, ReferenzBelPosStID)
 )
@@ -769,6 +794,7 @@ CREATE TABLE abaMdeBrowser (
     Caption varchar(255) NULL,
     [Table] varchar(255) NULL,
     Clause varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (ID)
 )
 GO
@@ -783,6 +809,7 @@ CREATE TABLE abaMdeBrowserFields (
     Alignment int NULL,
     HotValid int NULL,
     Datatype smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (ID, [INDEX])
 )
 GO
@@ -792,6 +819,7 @@ CREATE TABLE abaMdeFarben (
     FarbeId int NULL,
     Bezeichnung varchar(255) NULL,
     FarbeIdHex varchar(255) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (ID)
 )
 GO
@@ -841,6 +869,7 @@ CREATE TABLE abaMdePruefungen (
     MeldungsText varchar(255) NULL,
     Aktiv smallint NULL,
     PruefungAufMdeGeraet smallint NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (PruefID)
 )
 GO
@@ -878,6 +907,7 @@ CREATE TABLE abaMdeTan (
     Tabelle varchar(255) NOT NULL,
     MachineID varchar(255) NOT NULL,
     Tan int NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Tabelle, MachineID)
 )
 GO
@@ -908,6 +938,7 @@ CREATE TABLE abaMengeneinheiten (
     ME varchar(255) NOT NULL,
     IstGewichtseinheit smallint NULL,
     Umrechungsfaktor decimal(21,8) NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (ME)
 )
 GO

@@ -15,19 +15,6 @@ CREATE TABLE ELBELORMandanten (
     PRIMARY KEY (Mandant, Eigenschaft, Jahr, PartnerId)
 )
 GO
-CREATE TABLE KHKMandanten (
-    Eigenschaft int NOT NULL,
-    Jahr smallint NOT NULL,
-    Mandant smallint NOT NULL,
-    Bezeichnung varchar(255) NULL,
-    Wert varchar(255) NULL,
-    Typ smallint NULL,
-    Cache smallint NULL,
-    Attribs int NULL,
-    PartnerId varchar(255) NOT NULL,
-    PRIMARY KEY (Mandant, Eigenschaft, Jahr, PartnerId)
-)
-GO
 CREATE TABLE ELBELORMandantenPerioden (
     Mandant smallint NOT NULL,
     PeriodeGesamt int NOT NULL,
@@ -238,12 +225,18 @@ CREATE TABLE ELBELORArtikel (
     LangtextRTF varchar(max) NULL,
     Herkunft smallint NULL,
     IstSkontierfaehig smallint NULL,
+    USER_MdeMemo varchar(max) NULL,
+    USER_EANHandelseinheit varchar(255) NULL,
+    USER_EANPalette varchar(255) NULL,
+    USER_EANUnterVP varchar(255) NULL,
+    USER_IstPackstueck smallint NULL,
+    USER_IstPalettenArtikel smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Artikelnummer)
 )
 GO
 CREATE TABLE ELBELORArtikelVarianten (
-    Artikelnummer varchar(255) NULL,
+    Artikelnummer varchar(255) NOT NULL,
     Mandant smallint NOT NULL,
     AuspraegungID int NOT NULL,
     EANNummer varchar(255) NULL,
@@ -293,7 +286,7 @@ CREATE TABLE ELBELORArtikelVarianten (
     WSMindestbestellmenge decimal(19,6) NULL,
     WSStaffelung decimal(19,6) NULL,
     [Timestamp] rowversion NULL,
-    PRIMARY KEY (Mandant, AuspraegungID)
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID)
 )
 GO
 CREATE TABLE ELBELORArtikelStueckliste (
@@ -324,6 +317,8 @@ CREATE TABLE ELBELORChargen (
     Verfallsdatum datetime NULL,
     Timestamp rowversion NULL,
     abaFreigabeStatus smallint NULL,
+    USER_ChargeExtern varchar(255) NULL,
+    USER_ErstelltDatum datetime NULL,
     PRIMARY KEY (Mandant, Artikel, AuspraegungId, Charge)
 )
 GO
@@ -379,6 +374,7 @@ CREATE TABLE ELBELORLagerorte (
     IstPlatzverwaltet smallint NULL,
     Memo varchar(255) NULL,
     Aktiv smallint NULL,
+    USER_Standort varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Lagerkennung)
 )
@@ -421,6 +417,211 @@ CREATE TABLE USysUserdefinedGroups (
     Bezeichnung varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (ID)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbestaende (
+    Mandant smallint NOT NULL,
+    BestandsID int NOT NULL,
+    PlatzID int NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Charge varchar(255) NULL,
+    Bestand decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, BestandsID)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbestaendeSerienNr (
+    Mandant smallint NOT NULL,
+    BestandsID int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    PRIMARY KEY (Mandant, BestandsID, Seriennummer)
+)
+GO
+CREATE TABLE ELBELORSammelmappen (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NULL,
+    Typ smallint NULL,
+    Schluessel varchar(255) NULL,
+    Mappe smallint NULL,
+    Applikation varchar(255) NULL,
+    Datum datetime NULL,
+    Benutzer varchar(255) NULL,
+    Titel varchar(255) NULL,
+    Quelle varchar(255) NULL,
+    Dokument varchar(255) NULL,
+    Memo varchar(255) NULL,
+    Optionen smallint NULL,
+    Schluessel2 varchar(255) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionen (
+    Mandant smallint NULL,
+    ZaehllisteID int NULL,
+    PlatzId int NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Istbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungen (
+    RueckmeldungID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    Typ smallint NULL,
+    Menge decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELORVKVorgaenge (
+    Mandant smallint NOT NULL,
+    VorID int NOT NULL,
+    Matchcode varchar(255) NULL,
+    Empfaenger varchar(255) NULL,
+    GGErfuellt smallint NULL,
+    Projektnummer varchar(255) NULL,
+    Erstanlage datetime NULL,
+    PRIMARY KEY (Mandant, VorID)
+)
+GO
+CREATE TABLE ELBELORVKVorgaengePositionen (
+    Mandant smallint NOT NULL,
+    VorID int NULL,
+    VorPosID int NOT NULL,
+    GGErfuellt smallint NULL,
+    PosType smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    GGBestellt decimal(19,6) NULL,
+    GGGeliefert decimal(19,6) NULL,
+    GGRetour decimal(19,6) NULL,
+    GGBerechnet decimal(19,6) NULL,
+    ReferenzBelIdBestellt int NULL,
+    ReferenzBelPosIdBestellt int NULL,
+    ReferenzBelPosStIdBestellt int NULL,
+    PRIMARY KEY (Mandant, VorPosID)
+)
+GO
+CREATE TABLE ELBELORVKBelegeVorgaenge (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    VorID int NOT NULL,
+    PRIMARY KEY (Mandant, BelID, VorID)
+)
+GO
+CREATE TABLE ELBELORVKBelege (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Belegkennzeichen varchar(255) NULL,
+    A1AdressNr int NULL,
+    A1Anrede varchar(255) NULL,
+    A1Name1 varchar(255) NULL,
+    A1Name2 varchar(255) NULL,
+    A1Zusatz varchar(255) NULL,
+    A1Strasse varchar(255) NULL,
+    A1PLZ varchar(255) NULL,
+    A1Ort varchar(255) NULL,
+    A1Land varchar(255) NULL,
+    Versand varchar(255) NULL,
+    Lieferbedingung varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID)
+)
+GO
+CREATE TABLE ELBELORVKBelegePositionen (
+    Mandant smallint NOT NULL,
+    BelID int NULL,
+    BelPosID int NOT NULL,
+    VorPosID int NULL,
+    PRIMARY KEY (Mandant, BelPosID)
+)
+GO
+CREATE TABLE ELBELORVKBelegarten (
+    Kennzeichen varchar(255) NOT NULL,
+    GGBestellt smallint NULL,
+    GGBestelltWirkung smallint NULL,
+    PRIMARY KEY (Kennzeichen)
+)
+GO
+CREATE TABLE ELBELOREKVorgaenge (
+    Mandant smallint NOT NULL,
+    VorID int NOT NULL,
+    Matchcode varchar(255) NULL,
+    Empfaenger varchar(255) NULL,
+    GGErfuellt smallint NULL,
+    Projektnummer varchar(255) NULL,
+    Erstanlage datetime NULL,
+    Wert decimal(21,8) NULL,
+    WertEW decimal(21,8) NULL,
+    WKz varchar(255) NULL,
+    Aenderung datetime NULL,
+    PRIMARY KEY (Mandant, VorID)
+)
+GO
+CREATE TABLE ELBELOREKVorgaengePositionen (
+    Mandant smallint NOT NULL,
+    VorID int NULL,
+    VorPosID int NOT NULL,
+    GGErfuellt smallint NULL,
+    PosType smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    GGBestellt decimal(19,6) NULL,
+    GGGeliefert decimal(19,6) NULL,
+    GGRetour decimal(19,6) NULL,
+    GGBerechnet decimal(19,6) NULL,
+    ReferenzBelIdBestellt int NULL,
+    ReferenzBelPosIdBestellt int NULL,
+    ReferenzBelPosStIdBestellt int NULL,
+    PRIMARY KEY (Mandant, VorPosID)
+)
+GO
+CREATE TABLE ELBELOREKBelegeVorgaenge (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    VorID int NOT NULL,
+    PRIMARY KEY (Mandant, BelID, VorID)
+)
+GO
+CREATE TABLE ELBELOREKBelege (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Belegkennzeichen varchar(255) NULL,
+    A1AdressNr int NULL,
+    A1Anrede varchar(255) NULL,
+    A1Name1 varchar(255) NULL,
+    A1Name2 varchar(255) NULL,
+    A1Zusatz varchar(255) NULL,
+    A1Strasse varchar(255) NULL,
+    A1PLZ varchar(255) NULL,
+    A1Ort varchar(255) NULL,
+    A1Land varchar(255) NULL,
+    Versand varchar(255) NULL,
+    Lieferbedingung varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID)
+)
+GO
+CREATE TABLE ELBELOREKBelegePositionen (
+    Mandant smallint NOT NULL,
+    BelID int NULL,
+    BelPosID int NOT NULL,
+    VorPosID int NULL,
+    PRIMARY KEY (Mandant, BelPosID)
+)
+GO
+CREATE TABLE ELBELOREKBelegarten (
+    Kennzeichen varchar(255) NOT NULL,
+    GGBestellt smallint NULL,
+    GGBestelltWirkung smallint NULL,
+    PRIMARY KEY (Kennzeichen)
+)
+GO
+CREATE TABLE KHKVKBelegeStuecklisten (
+    Mandant smallint NOT NULL,
+    BelID int NULL,
+    BelPosStID int NOT NULL,
+    VorPosStID int NULL,
+    PRIMARY KEY (Mandant, BelPosStID)
 )
 GO
 CREATE TABLE dalnoViaSperrgruende (
@@ -471,6 +672,14 @@ CREATE TABLE ELBELORAdressen (
     Adresse int NOT NULL,
     Mandant smallint NOT NULL,
     Kategorie smallint NULL,
+    Anrede varchar(255) NULL,
+    Name1 varchar(255) NULL,
+    Name2 varchar(255) NULL,
+    LieferZusatz varchar(255) NULL,
+    LieferStrasse varchar(255) NULL,
+    LieferPLZ varchar(255) NULL,
+    LieferOrt varchar(255) NULL,
+    LieferLand varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Adresse, Mandant)
 )
@@ -510,6 +719,9 @@ CREATE TABLE ELBELORKontokorrent (
     Preisliste int NULL,
     Rabattliste int NULL,
     Aktiv smallint NULL,
+    USER_MdeMemo varchar(max) NULL,
+    Versand varchar(255) NULL,
+    Lieferbedingung varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kto, Mandant)
 )
@@ -557,6 +769,7 @@ CREATE TABLE ELBELORPpsArbeitsplaetze (
     Bezeichnung1 varchar(255) NULL,
     Bezeichnung2 varchar(255) NULL,
     Matchcode varchar(255) NULL,
+    Aktiv smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Arbeitsplatznummer, Mandant)
 )
@@ -815,20 +1028,6 @@ CREATE TABLE ELBELORPpsStillstandsbegruendungen (
     PRIMARY KEY (Stillstandnummer, Mandant)
 )
 GO
-CREATE TABLE KHKEKVorgaenge (
-    VorID int NOT NULL,
-    Mandant smallint NOT NULL,
-    Matchcode varchar(255) NULL,
-    Empfaenger varchar(255) NULL,
-    Wert decimal(21,8) NULL,
-    WertEW decimal(21,8) NULL,
-    WKz varchar(255) NULL,
-    GGErfuellt smallint NULL,
-    Erstanlage datetime NULL,
-    Aenderung datetime NULL,
-    PRIMARY KEY (VorID, Mandant)
-)
-GO
 CREATE TABLE KHKIVBelege (
     Zaehlliste varchar(255) NULL,
     Jahr smallint NOT NULL,
@@ -839,4 +1038,16 @@ CREATE TABLE KHKIVBelege (
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Jahr, Mandant, ZaehllisteID)
 )
+GO
+-- The ERP names some tables KHK* and ELBELOR*: the KHK* names are views on the same tables.
+GO
+CREATE VIEW KHKMandanten AS SELECT * FROM ELBELORMandanten
+GO
+CREATE VIEW KHKArtikel AS SELECT * FROM ELBELORArtikel
+GO
+CREATE VIEW KHKVKBelege AS SELECT * FROM ELBELORVKBelege
+GO
+CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
+GO
+CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO

@@ -25,6 +25,7 @@ namespace SqlServerStandIn
             c.CreateFunction("OBJECT_ID", (string name) => ObjectId(c, name));
             c.CreateFunction("OBJECT_ID", (string name, string type) => ObjectId(c, name));
             c.CreateFunction("COL_LENGTH", (string table, string column) => ColLength(c, table, column));
+            c.CreateFunction("ISNUMERIC", (object a) => IsNull(a) ? 0L : (a is string t ? (decimal.TryParse(t.Trim(), NumberStyles.Any, CultureInfo.InvariantCulture, out _) ? 1L : 0L) : 1L), true);
             c.CreateFunction("YEAR", (object a) => IsNull(a) ? null : (object)ToDate(a).Year, true);
             c.CreateFunction("MONTH", (object a) => IsNull(a) ? null : (object)ToDate(a).Month, true);
             c.CreateFunction("DAY", (object a) => IsNull(a) ? null : (object)ToDate(a).Day, true);

@@ -64,7 +64,8 @@ namespace SqlServerStandIn
             using (var cmd = _inner.CreateCommand())
             {
                 cmd.CommandText = "PRAGMA journal_mode=WAL; PRAGMA busy_timeout=60000; "
-                                  + "CREATE TABLE IF NOT EXISTS __dbts (v INTEGER NOT NULL); INSERT INTO __dbts SELECT 1000 WHERE NOT EXISTS (SELECT 1 FROM __dbts);";
+                                  + "CREATE TABLE IF NOT EXISTS __dbts (v INTEGER NOT NULL); INSERT INTO __dbts SELECT 1000 WHERE NOT EXISTS (SELECT 1 FROM __dbts); "
+                                  + "CREATE TABLE IF NOT EXISTS __procedure_parameters (object_id INTEGER, procedure_name TEXT COLLATE NOCASE, name TEXT, parameter_id INTEGER);";
                 cmd.ExecuteNonQuery();
             }
             SqlServerFunctions.Register(_inner);

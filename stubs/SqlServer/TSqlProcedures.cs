@@ -43,8 +43,15 @@ namespace SqlServerStandIn
                 if (head.StartsWith("(") && head.EndsWith(")")) head = head.Substring(1, head.Length - 2);
                 var prms = ParamList(head);
                 Run(conn, "CREATE TABLE IF NOT EXISTS __procedures (Name TEXT NOT NULL PRIMARY KEY COLLATE NOCASE, Params TEXT, Body TEXT)", null);
+                var name = Bare(m.Groups[1].Value);
                 Run(conn, "INSERT OR REPLACE INTO __procedures (Name, Params, Body) VALUES ($n, $p, $b)",
-                    new Dictionary<string, object> { { "$n", Bare(m.Groups[1].Value) }, { "$p", prms }, { "$b", m.Groups[3].Value.Trim() } });
+                    new Dictionary<string, object> { { "$n", name }, { "$p", prms }, { "$b", m.Groups[3].Value.Trim() } });
+                // sys.parameters: the parameters of every procedure by its OBJECT_ID (-rowid of __procedures)
+                Run(conn, "DELETE FROM __procedure_parameters WHERE procedure_name = $n", new Dictionary<string, object> { { "$n", name } });
+                int id = 0;
+                foreach (var p in ParseParams(prms))
+                    Run(conn, "INSERT INTO __procedure_parameters (object_id, procedure_name, name, parameter_id) SELECT -rowid, Name, $p, $i FROM __procedures WHERE Name = $n",
+                        new Dictionary<string, object> { { "$n", name }, { "$p", "@" + p.Name }, { "$i", ++id } });
                 return true;
             }
             m = Drop.Match(sql);

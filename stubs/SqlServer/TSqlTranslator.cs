@@ -2,6 +2,7 @@
 // Only the constructs the project's statements use are handled (see README, "SQL Server stand-in").
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 
@@ -29,6 +30,7 @@ namespace SqlServerStandIn
         private static readonly Regex ConvertCall = new Regex(@"\bCONVERT\s*\(", Opt);
         private static readonly Regex CastCall = new Regex(@"\bCAST\s*\(", Opt);
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
+        private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
@@ -55,11 +57,13 @@ namespace SqlServerStandIn
             code = ConcatBeforeLiteral.Replace(code, m => "|| " + Mark + m.Groups[1].Value + Mark);
             code = Truncate.Replace(code, "DELETE FROM");
             code = IsNull.Replace(code, "IFNULL(");
+            code = SysParameters.Replace(code, "__procedure_parameters");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
             code = Dbts.Replace(code, "(SELECT DBTS_BLOB(v) FROM __dbts)");
             code = RewriteConvert(code);
             code = RewriteCast(code);
             code = MoveTop(code);
+            code = RewriteUpdateFrom(code);
             if (CreateTable.IsMatch(code))
             {
                 code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");
@@ -142,6 +146,73 @@ namespace SqlServerStandIn
         internal static string Restore(string code, List<string> literals)
         {
             return Regex.Replace(code, Mark + @"(\d+)" + Mark, m => literals[int.Parse(m.Groups[1].Value)]);
+        }
+
+        private static readonly Regex UpdateHead = new Regex(@"^\s*UPDATE\s+(\[?\w+\]?)\s+SET\s+", Opt);
+        private static readonly Regex FirstFromItem = new Regex(@"^\s*(\[?\w+\]?)(?:\s+(?:AS\s+)?(?!(?:INNER|LEFT|RIGHT|FULL|CROSS|JOIN|WHERE)\b)(\[?\w+\]?))?", Opt);
+        private static readonly Regex QualifiedTarget = new Regex(@"(^|,)(\s*)\[?\w+\]?\.(\[?\w+\]?\s*=)", Opt);
+        private static readonly Regex JoinWord = new Regex(@"\b(?:(?:INNER|LEFT|RIGHT|FULL|CROSS)\s+)?(?:OUTER\s+)?JOIN\b", Opt);
+
+        private static string Unbracket(string name) => name.Trim('[', ']');
+
+        /// <summary>
+        /// T-SQL's UPDATE t SET … FROM t [alias] JOIN u ON … WHERE …: SQLite may not name the updated table in FROM.
+        /// It becomes UPDATE t AS alias SET … WHERE rowid IN (SELECT alias.rowid FROM … WHERE …), or, when the SET takes
+        /// values of the joined tables, UPDATE t AS alias SET … FROM u … WHERE (join condition) AND (…).
+        /// </summary>
+        private static string RewriteUpdateFrom(string code)
+        {
+            var head = UpdateHead.Match(code);
+            if (!head.Success) return code;
+            int end = code.IndexOf(';', head.Index);
+            if (end < 0) end = code.Length;
+            int from = TopLevelWord(code.Substring(0, end), head.Index + head.Length, "FROM");
+            if (from < 0) return code;
+            int where = TopLevelWord(code.Substring(0, end), from + 4, "WHERE");
+            var target = Unbracket(head.Groups[1].Value);
+            var setPart = code.Substring(head.Index + head.Length, from - head.Index - head.Length).Trim();
+            var fromPart = code.Substring(from + 4, (where < 0 ? end : where) - from - 4);
+            var wherePart = where < 0 ? null : code.Substring(where + 5, end - where - 5).Trim();
+            var first = FirstFromItem.Match(fromPart);
+            var table = Unbracket(first.Groups[1].Value);
+            var alias = first.Groups[2].Success ? Unbracket(first.Groups[2].Value) : table;
+            if (!string.Equals(table, target, StringComparison.OrdinalIgnoreCase) && !string.Equals(alias, target, StringComparison.OrdinalIgnoreCase))
+                return code;
+            setPart = QualifiedTarget.Replace(setPart, "$1$2$3");
+            var others = Regex.Matches(fromPart.Substring(first.Length), @"JOIN\s+\[?\w+\]?\s+(?:AS\s+)?(\[?\w+\]?)", RegexOptions.IgnoreCase)
+                              .Cast<Match>().Select(x => Unbracket(x.Groups[1].Value));
+            bool setUsesJoined = others.Any(o => Regex.IsMatch(setPart, @"\b" + Regex.Escape(o) + @"\.", RegexOptions.IgnoreCase));
+            string result;
+            if (!setUsesJoined)
+            {
+                result = "UPDATE " + table + " AS " + alias + " SET " + setPart + " WHERE rowid IN (SELECT " + alias + ".rowid FROM " + fromPart
+                         + (wherePart == null ? "" : " WHERE " + wherePart) + ")";
+            }
+            else
+            {
+                var rest = fromPart.Substring(first.Length);
+                var join = JoinWord.Match(rest);
+                int on = join.Success ? TopLevelWord(rest, join.Index + join.Length, "ON") : -1;
+                if (on < 0) return code;
+                var next = JoinWord.Match(rest, on);
+                var cond = next.Success ? rest.Substring(on + 2, next.Index - on - 2) : rest.Substring(on + 2);
+                result = "UPDATE " + table + " AS " + alias + " SET " + setPart + " FROM " + rest.Substring(join.Index + join.Length, on - join.Index - join.Length)
+                         + (next.Success ? " " + rest.Substring(next.Index) : "") + " WHERE (" + cond.Trim() + ")" + (wherePart == null ? "" : " AND (" + wherePart + ")");
+            }
+            return code.Substring(0, head.Index) + result + code.Substring(end);
+        }
+
+        private static int TopLevelWord(string code, int start, string word)
+        {
+            int depth = 0;
+            for (int i = start; i < code.Length; i++)
+            {
+                char c = code[i];
+                if (c == '(') depth++;
+                else if (c == ')') depth--;
+                else if (depth == 0 && (i == 0 || !IsIdentChar(code[i - 1])) && IsWord(code, i, word)) return i;
+            }
+            return -1;
         }
 
         /// <summary>CONVERT(type, expr[, style]) -> TSQL_CONVERT('type', expr, style).</summary>

@@ -1,18 +1,13 @@
 // Stand-in for System.Data.SqlClient.SqlCommand (package System.Data.SqlClient): runs T-SQL through the SQL Server
-// stand-in's TSqlCommand (which also keeps and runs procedures and functions). Adds for the server side: leading
-// comment lines of a batch are dropped so that CREATE PROCEDURE/FUNCTION is recognised; parameter names in the text
-// take the case of the given parameters (SQL Server compares them without case, SQLite with); the sync objects of
-// 117/sql that SQLite cannot run are done by SyncRoutines.
+// stand-in's TSqlCommand. Adds for the server side the sync objects of 117/sql that SQLite cannot run (SyncRoutines):
+// the procedure abaProcSyncDefinitionGetInsertsValues and the CROSS APPLY of the index function.
 using System.Data.Common;
-using System.Text.RegularExpressions;
 using SqlServerStandIn;
 
 namespace System.Data.SqlClient
 {
     public sealed class SqlCommand : DbCommand
     {
-        private static readonly Regex LeadingComments = new Regex(@"^(?:\s*--[^\n]*(?:\n|$))+");
-
         private readonly TSqlCommand _inner;
         private SqlConnection _connection;
 
@@ -59,21 +54,7 @@ namespace System.Data.SqlClient
                 _inner.CommandText = text;
                 return;
             }
-            _inner.CommandText = MatchParameterCase(SyncRoutines.RewriteApply(LeadingComments.Replace(text, "")));
-        }
-
-        /// <summary>
-        /// SQL Server matches parameter names without regard to case, SQLite with: the text takes the given names' case.
-        /// </summary>
-        private string MatchParameterCase(string text)
-        {
-            foreach (DbParameter p in _inner.Parameters)
-            {
-                var name = p.ParameterName.TrimStart('@', '$', ':');
-                if (name.Length > 0)
-                    text = Regex.Replace(text, @"(?<![\w@])@" + Regex.Escape(name) + @"\b", "@" + name, RegexOptions.IgnoreCase);
-            }
-            return text;
+            _inner.CommandText = SyncRoutines.RewriteApply(text);
         }
 
         private object Value(string name)

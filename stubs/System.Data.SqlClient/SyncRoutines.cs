@@ -15,6 +15,8 @@ namespace System.Data.SqlClient
         public const string CreateTableFunction = "abafSyncDefinitionCreateTableSqlight";
         public const string CreateIndexFunction = "abafSyncDefinitionCreateIndexSqlight";
         public const string InsertsValuesProcedure = "abaProcSyncDefinitionGetInsertsValues";
+        // the index scripts as a JSON array, under a name of its own (the T-SQL function of the same name is kept too)
+        private const string IndexScriptsJson = "StandInSyncIndexScripts";
 
         // "cross apply dbo.abafSyncDefinitionCreateIndexSqlight(a, b)" -> a join on the rows of the function's JSON array
         private static readonly Regex ApplyIndexFunction = new Regex(@"\bcross\s+apply\s+(?:\[?dbo\]?\.)?\[?" + CreateIndexFunction + @"\]?\s*\(([^()]*)\)",
@@ -23,14 +25,14 @@ namespace System.Data.SqlClient
         public static void Register(TSqlConnection conn, string file)
         {
             conn.RegisterFunction(CreateTableFunction, a => CreateTableScript(file, Convert.ToInt32(a[0]), Convert.ToString(a[1])));
-            conn.RegisterFunction(CreateIndexFunction, a => ToJsonArray(CreateIndexScripts(file, Convert.ToInt32(a[0]), Convert.ToString(a[1]))));
+            conn.RegisterFunction(IndexScriptsJson, a => ToJsonArray(CreateIndexScripts(file, Convert.ToInt32(a[0]), Convert.ToString(a[1]))));
         }
 
         public static string RewriteApply(string sql)
         {
             if (!ApplyIndexFunction.IsMatch(sql))
                 return sql;
-            sql = ApplyIndexFunction.Replace(sql, m => $"inner join json_each({CreateIndexFunction}({m.Groups[1].Value})) as idx_rows");
+            sql = ApplyIndexFunction.Replace(sql, m => $"inner join json_each({IndexScriptsJson}({m.Groups[1].Value})) as idx_rows");
             return Regex.Replace(sql, @"^(\s*select\s+)indexText\b", "$1idx_rows.value as indexText", RegexOptions.IgnoreCase);
         }
 

@@ -21,6 +21,7 @@ namespace Core.Tests
         [InlineData("select CONVERT(varchar(10), d, 104)", "select TSQL_CONVERT('varchar(10)', d, 104)")]
         [InlineData("select 'dbo.x with (nolock)'", "select 'dbo.x with (nolock)'")]
         [InlineData("select 1 from T where d = '2026-12-24' or e = '2026-12-24T08:30'", "select 1 from T where d = '2026-12-24 00:00:00' or e = '2026-12-24 08:30:00'")]
+        [InlineData("update T set T.a = null from T inner join U on T.Id = U.Id where U.y = 5", "UPDATE T AS T SET a = null WHERE rowid IN (SELECT T.rowid FROM  T inner join U on T.Id = U.Id  WHERE U.y = 5)")]
         public void Translate(string tsql, string sqlite) => Assert.Equal(sqlite, TSqlTranslator.Translate(tsql));
 
         [Fact]

@@ -16,4 +16,17 @@ public class GeraeteTests(ServerFixture server)
         Assert.Equal("DEV1", used[0].GetProperty("machineID").GetString());
         Assert.Equal("mde1", used[0].GetProperty("bearbeiter").GetString());
     }
+
+    [Fact]
+    public async Task An_mde_user_is_updated()
+    {
+        var user = new { UserName = "mde1", Description = "Lager 1", Mitarbeiternummer = "4711", Aktiv = -1, Standort = "Halle 2" };
+        (await server.Client.PostAsJsonAsync($"api/MdeUser/update/{ServerFixture.Conn}", user)).EnsureSuccessStatusCode();
+
+        using var conn = server.Connection.GetDbConnection();
+        conn.Open();
+        using var cmd = conn.CreateCommand();
+        cmd.CommandText = "select Standort from abaMdeUser where UserName = 'mde1'";
+        Assert.Equal("Halle 2", cmd.ExecuteScalar());
+    }
 }

@@ -22,7 +22,12 @@ public class MdeDataTests(ServerFixture server)
         cmd.CommandText = "select MdeWarnungen from abaMdeBelege where MachineID = 'DEV1' and MdeBelID = 5005";
         // The server is 1.0.x, the device 1.5.x.
         Assert.Contains("Geräte-Version 1.5", (string)cmd.ExecuteScalar());
-        cmd.CommandText = "select Menge from abaMdeBelegePositionen where MachineID = 'DEV1' and MdeBelID = 5005 and MdeBelPosID = 1";
+        cmd.CommandText = "select Menge from abaMdeBelegePositionen where MachineID = 'DEV1' and MdeBelID = 5005";
         Assert.Equal(3m, Convert.ToDecimal(cmd.ExecuteScalar()));
+
+        // The app clears the error state under "api/clearerror".
+        (await server.Client.PostAsync($"api/clearerror/{ServerFixture.Conn}?sessionId=7&machineId=DEV1&mdeBelId=5005", null)).EnsureSuccessStatusCode();
+        cmd.CommandText = "select MdeWarnungen from abaMdeBelege where MachineID = 'DEV1' and MdeBelID = 5005";
+        Assert.Equal(DBNull.Value, cmd.ExecuteScalar());
     }
 }

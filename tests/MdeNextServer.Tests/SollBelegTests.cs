@@ -43,4 +43,39 @@ public class SollBelegTests(ServerFixture server)
         Assert.Equal(1, next[0].GetProperty("mdeBelPosID").GetInt32());
         Assert.Equal("HL-01", next[0].GetProperty("kurzbezeichnung").GetString());
     }
+
+    [Fact]
+    public async Task Open_target_documents_are_listed_without_those_locked_by_others()
+    {
+        var list = $"api/MdeData/SollBelege/{ServerFixture.Conn}?mdeBelegKennzeichen=WE&user=";
+        Assert.Contains((await server.Client.GetFromJsonAsync<JsonElement>(list + "mde3")).EnumerateArray(), b => b.GetProperty("feld2").GetString() == "B-1001");
+        var anzahl = await server.Client.GetFromJsonAsync<JsonElement>($"api/MdeData/SollBelegeAnzahl/{ServerFixture.Conn}?mdeBelegarten=WE&user=mde3");
+        Assert.Equal(1, anzahl[0].GetProperty("anzahl").GetInt32());
+
+        (await server.Client.PostAsync($"api/MdeSollBeleg/lockBeleg/{ServerFixture.Conn}?{Key}&user=mde3", null)).EnsureSuccessStatusCode();
+        Assert.Empty((await server.Client.GetFromJsonAsync<JsonElement>(list + "mde4")).EnumerateArray());
+        Assert.Single((await server.Client.GetFromJsonAsync<JsonElement>(list + "mde3")).EnumerateArray());
+        (await server.Client.PostAsync($"api/MdeSollBeleg/relieseBeleg/{ServerFixture.Conn}?{Key}&user=mde3", null)).EnsureSuccessStatusCode();
+    }
+
+    [Fact]
+    public async Task A_target_document_is_built_from_the_bill_of_materials()
+    {
+        var beleg = await server.Client.GetFromJsonAsync<JsonElement>($"api/MdeSollBeleg/GetStuecklistenSollBeleg/{ServerFixture.Conn}?artikel=B-200&auspraegungId=1&belegkennzeichen=WE&menge=3");
+        var position = Assert.Single(beleg.GetProperty("positionen").EnumerateArray());
+        Assert.Equal("A-100", position.GetProperty("artikelnummer").GetString());
+        Assert.Equal(6m, position.GetProperty("mengeBasis").GetDecimal());
+    }
+
+    [Fact]
+    public async Task A_target_document_is_built_from_the_open_quantities_of_a_sales_order()
+    {
+        var vorgang = await server.Client.GetFromJsonAsync<JsonElement>($"api/Vorgang/get/{ServerFixture.Conn}?bereich=VK&vorId=801");
+        Assert.Equal("Kunde Nord", vorgang.GetProperty("ktoMatchcode").GetString());
+
+        var beleg = await server.Client.GetFromJsonAsync<JsonElement>($"api/MdeSollBeleg/GetAbfVorgangSollBeleg/{ServerFixture.Conn}/VK/WE/D10001/801/30");
+        Assert.Equal(801, beleg.GetProperty("vorgangID").GetInt32());
+        // 5 ordered, 1 delivered.
+        Assert.Equal(4m, Assert.Single(beleg.GetProperty("positionen").EnumerateArray()).GetProperty("mengeBasis").GetDecimal());
+    }
 }

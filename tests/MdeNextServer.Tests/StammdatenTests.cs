@@ -7,7 +7,7 @@ namespace MdeNextServer.Tests;
 public class StammdatenTests(ServerFixture server)
 {
     [Fact]
-    public async Task Employees_colours_workstations_and_load_carriers_are_listed()
+    public async Task Employees_colours_workstations_load_carriers_company_data_and_reservations_are_listed()
     {
         var mitarbeiter = await server.Client.GetFromJsonAsync<JsonElement>($"api/Mitarbeiter/{ServerFixture.Conn}?userName=mde1");
         Assert.Equal("4711", mitarbeiter[0].GetProperty("nummer").GetString());
@@ -17,5 +17,9 @@ public class StammdatenTests(ServerFixture server)
         Assert.Equal("AP1", plaetze[0].GetProperty("arbeitsplatz").GetString());
         var ladungstraeger = await server.Client.GetFromJsonAsync<JsonElement>($"api/Ladungstraeger/{ServerFixture.Conn}");
         Assert.Equal("EUR", ladungstraeger[0].GetProperty("ladungstraeger").GetString());
+        var mandant = await server.Client.GetFromJsonAsync<JsonElement>($"api/Mandanten/{ServerFixture.Conn}?eigenschaft=1001");
+        Assert.Equal("Muster GmbH", mandant.GetProperty("wert").GetString());
+        var reservierungen = await server.Client.GetFromJsonAsync<JsonElement>($"api/Reservierungen/{ServerFixture.Conn}?artikel=A-100&auspraegungId=0&platzId=10");
+        Assert.Equal(6m, reservierungen[0].GetProperty("mengeBasis").GetDecimal());
     }
 }

@@ -24,4 +24,16 @@ public class UploadTests(ServerFixture server)
         var scanned = await server.Client.GetFromJsonAsync<List<Dictionary<string, object>>>($"api/GescanntePositionen/getForVersandeinheit/{ServerFixture.Conn}?versandeinheit=3001&belegjahr=2026");
         Assert.Single(scanned);
     }
+
+    [Fact]
+    public async Task Scanned_positions_of_a_document_are_inserted_and_deleted()
+    {
+        var position = new { Mandant = 1, MachineID = "DEV3", MdeBelID = 42L, MdeBelPosID = 1, Versandeinheit = 3002L, Belegjahr = 2026, Artikelnummer = "A-100", AuspraegungID = 0, MengeBasis = 1m };
+        (await server.Client.PostAsJsonAsync($"api/GescanntePositionen/insert/{ServerFixture.Conn}", new[] { position })).EnsureSuccessStatusCode();
+        var url = $"api/GescanntePositionen/getForVersandeinheit/{ServerFixture.Conn}?versandeinheit=3002&belegjahr=2026";
+        Assert.Single(await server.Client.GetFromJsonAsync<List<Dictionary<string, object>>>(url));
+
+        (await server.Client.PostAsJsonAsync($"api/GescanntePositionen/deletebeleg/{ServerFixture.Conn}", position)).EnsureSuccessStatusCode();
+        Assert.Empty(await server.Client.GetFromJsonAsync<List<Dictionary<string, object>>>(url));
+    }
 }

@@ -139,7 +139,7 @@ namespace belnetor.Mde.Next.Builders
                 SollbelegMdeBelPosId = lastPos?.SollBelegPosition != null ? lastPos.SollBelegPosition.MdeBelPosID : 0,
                 MultiPosVorschlag = 0,    //list of items
             }, false);
-            await vm.AutoShowPositions();
+            await vm.AutoShowPositions(true);
             return (BelegErfasungResultMessage)await vm.ClosedTask;
         }
 
@@ -1169,10 +1169,12 @@ namespace belnetor.Mde.Next.Builders
                 if (MdeBelegart.OnlineProduktionModus == OnlineProduktionModus.Disabled ||
                     MdeBelegart.OnlineProduktionModus == OnlineProduktionModus.StartWithoutVirtuellbeleg)
                     return true;
+#if OTHER_VERSION // RequestSollBelegPpsStueckliste (virtual parts-list document) exists nowhere
                 var sollbeleg = await RequestSollBelegPpsStueckliste(true, false, false, null, null, null, null);
                 if (sollbeleg == null) return false;
                 if (!string.IsNullOrEmpty(sollbeleg.MdeBelegart))
                     SollBeleg = sollbeleg;
+#endif
                 return true;
             }
         }
@@ -1808,7 +1810,7 @@ namespace belnetor.Mde.Next.Builders
 
             // The new position is a clone of the target position; only the reference fields are
             // kept. The quantity and sub-positions are cleared, and the target position is locked.
-            belPos = sollPos.Clone(withEvenSollReference: true);
+            belPos = sollPos.Clone(true);
             belPos.Parent = MdeBeleg;
             belPos.SollBelegPosition = sollPos;
             belPos.SollbelegBelPosId = sollPos.MdeBelPosID;

@@ -66,7 +66,7 @@ namespace belnetor.Mde.Next.Controls {
             await builder.StartWorkflow();
             await builder.RefreshMdeGeraeteUsageDetails();
           } catch (NoConnectionException ex) {
-            new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(global::belnetor.Mde.Next.Resources.AppResources.ErrorNoConnection);
+            new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(Resources.AppResources.ErrorNoConnection);
           } catch (NotImplementedException ex) {
             new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(ex.Message);
           } catch (Exception ex) {
@@ -96,7 +96,7 @@ namespace belnetor.Mde.Next.Controls {
       string devices = string.Join(", ", geraete.Where(a => a.MachineID.ToLower() != settingsService.DeviceService.MachineId().ToLower()).Select(a => a.MachineID).ToArray());
       // The choice is blocked only when at least one other device remains in the list.
       if (string.IsNullOrWhiteSpace(devices)) { return true; }
-      await new Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowErrorSnackbarAsync(global::belnetor.Mde.Next.Resources.AppResources.ErrorBelegartUsedOnOtherDevice, global::belnetor.Mde.Next.Resources.AppResources.Device+": "+devices);
+      await new Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowErrorSnackbarAsync(Resources.AppResources.ErrorBelegartUsedOnOtherDevice, Resources.AppResources.Device+": "+devices);
       return false;
     }
 
@@ -113,7 +113,6 @@ namespace belnetor.Mde.Next.Controls {
 
     #region layout
 
-#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls TappedGroup
     private async void TappedGroup (Data.MdeBelegartenItem belegart) {
       try {
         if (belegart == null) { return; }
@@ -142,7 +141,7 @@ namespace belnetor.Mde.Next.Controls {
         await builder.RefreshMdeGeraeteUsageDetails();
       }
       catch (NoConnectionException ex) {
-        new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(global::belnetor.Mde.Next.Resources.AppResources.ErrorNoConnection);
+        new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(Resources.AppResources.ErrorNoConnection);
       }
       catch (NotImplementedException ex) {
         new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(ex.Message);
@@ -151,7 +150,6 @@ namespace belnetor.Mde.Next.Controls {
         new belnetor.Mde.Next.ViewModels.MdeBaseViewModel(this.Navigation).ShowError(ex.Message);
       }
     }
-#endif
     #endregion
   }
 }

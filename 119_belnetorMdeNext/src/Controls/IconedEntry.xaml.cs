@@ -448,7 +448,7 @@ namespace belnetor.Mde.Next.Controls
 
             // Every call uses the same animation handle name on labelTitle, so repeated calls
             // share one animation slot on that label.
-            labelTitle.Animate<double>(
+            labelTitle.Animate(
                 "invis",
                 callback: callback,
                 start: startingPoint,

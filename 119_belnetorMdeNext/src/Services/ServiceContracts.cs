@@ -57,7 +57,7 @@ namespace belnetor.Mde.Next.Services
     /// <summary>Server-side events of a document type, sent by name (BelegartenEventsService).</summary>
     public enum BelegartenSubmitEvents
     {
-        SubmitUserLogin, SubmitSollBeleg, SubmitFertigungsauftrag, SubmitArbeitsgang, SubmitLagerplatz, SubmitExtraLagerplatz,
+        SubmitUserLogin, SubmitSollBeleg, SubmitKto, SubmitVorgang, SubmitFertigungsauftrag, SubmitArbeitsgang, SubmitLagerplatz, SubmitExtraLagerplatz,
         SubmitArtikel, SubmitArtikelnummer, SubmitMenge, SubmitCharge, SubmitChargeMenge, SubmitChargenMenge, SubmitSeriennummer,
         SubmitColli, SubmitAnalysemerkmal, SubmitUserField, SubmitUserFields, SubmitVeAuswahlFilter, SubmitOnlineKommissionierung,
         SubmitOnlineProduktionArtikel, SubmitZeitErfassungStart, SubmitZeitErfassungRuesten, SubmitZeitErfassungEnde, SubmitSave,
@@ -67,7 +67,7 @@ namespace belnetor.Mde.Next.Services
 
     public enum BelegartenUserInputEvents
     {
-        UserInputSollBeleg, UserInputFertigungsauftrag, UserInputArbeitsgang, UserInputLagerplatz, UserInputExtraLagerplatz,
+        UserInputSollBeleg, UserInputKto, UserInputFertigungsauftrag, UserInputArbeitsgang, UserInputLagerplatz, UserInputExtraLagerplatz,
         UserInputArtikel, UserInputMenge, UserInputCharge, UserInputChargeFilter, UserInputChargeMenge, UserInputSeriennummer,
         UserInputColli, UserInputAnalysemerkmal, UserInputUserfield, UserInputVeAuswahlFilter, UserInputOnlineProduktionArtikel,
         AfterSollPositionVorschlag, BeforeOpenChargeNewForm, BeforeOpenLagerplatzSelectForm, BeforeOpenSeriennummernNewForm,

@@ -121,7 +121,7 @@ namespace belnetor.Mde.Next.ViewModels
         {
             // In colli capture, the remaining quantity is shown only when the position has a
             // target position.
-            get { return !_mdeBuilder.IsColliErfassung(_mdePos) || _mdePos.SollBelegPosition != null; }
+            get { return !ColliHelper.IsColliErfassung(_mdeBuilder, _mdePos) || _mdePos.SollBelegPosition != null; }
             set { OnPropertyChanged(nameof(RestMengeVisible)); }
         }
 
@@ -567,7 +567,7 @@ namespace belnetor.Mde.Next.ViewModels
                 await chVm.ClosedTask;
 
                 // Only colli capture reopens the chosen batch after the new-batch form has closed.
-                if (!_mdeBuilder.IsColliErfassung(_mdePos)) return;
+                if (!ColliHelper.IsColliErfassung(_mdeBuilder, _mdePos)) return;
 
                 if (!string.IsNullOrWhiteSpace(chVm.Chargenummer))
                 {

@@ -404,7 +404,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             SubmitCommand = new AsyncCommand(async () =>
             {
-                await AppShell.AppShellPage.Navigation.PopAsync();
+                await Navigation.PopAsync();
             });
 
             _initialRequest = initialRequest;
@@ -627,7 +627,7 @@ namespace belnetor.Mde.Next.ViewModels
                 {
                     Title = AppResources.CaptionSelectArtikel,
                     Title2 = !string.IsNullOrWhiteSpace(TitleCaption2) ? TitleCaption2 : SettingsService.GetTranslation(MdeBuilder.MdeBelegart.Bezeichnung)
-                }.LookupAsync(searchValue: Artikelnummer);
+                }.LookupAsync(search: Artikelnummer);
 
                 if (artikel != null)
                 {
@@ -766,7 +766,7 @@ namespace belnetor.Mde.Next.ViewModels
             // The position is built before validation, but it is assigned to MdeBelegPosition only
             // after every validator passes, so a rejected article leaves the shown position
             // unchanged.
-            var mdePos = await MdeBuilder.InitMdebelegPosition(artItem: artItem, artVariantItem: artVariantItem, lagerPlatz: lagerPlatzItem, existingPosition: MdeBelegPosition.SollBelegPosition);
+            var mdePos = await MdeBuilder.InitMdebelegPosition(artItem, artVariantItem, lagerPlatzItem, MdeBelegPosition.SollBelegPosition);
 
             #region Validatoren
             // validate artikel

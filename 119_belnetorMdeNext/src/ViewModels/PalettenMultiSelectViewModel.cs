@@ -100,7 +100,7 @@ namespace belnetor.Mde.Next.ViewModels
                             var artikel = await new ArtikelDataProvider(Navigation)
                             {
                                 Title = Resources.AppResources.CaptionSelectArtikel
-                            }.LookupAsync(artikelString: artikelString, useMatchCode: false, doSelect:false);
+                            }.LookupAsync(search: artikelString);
                             if (artikel == null)
                             {
                                 this.ShowError(string.Format(Resources.AppResources.ErrorArtikelEanNveFailedToInit, artikelString));

@@ -16,7 +16,6 @@ namespace belnetor.Mde.Next.ViewModels
         /// <summary>
         /// Aktuallisiert das Quellbeleg Dokument.
         /// </summary>
-#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SaveAllPositionsAsync
         public async Task SaveAllPositionsAsync(BelegSaveMode belegSaveMode)
         {
             try
@@ -53,12 +52,14 @@ namespace belnetor.Mde.Next.ViewModels
                     //Für Dialog-Mode muss ggf. erst der SollBeleg geladen/neu angelegt werden 
                     if (MdeBuilder.SollBeleg != null)
                     {
+#if OTHER_VERSION // MdeBelegBuilderBase.IsSollBelegExist exists nowhere
                         var belegLoaded = await MdeBuilder.IsSollBelegExist();
                         if (!belegLoaded)
                         {
                             if (!MdeBuilder.SollbelegVirtual()) //schweigen
 								ShowExclamation(AppResources.SollbelegNotFound);
                         }
+#endif
 
                         // The target document's position status is synced before the update mode
                         // is asked for, and even when it could not be loaded, so validation and
@@ -71,8 +72,8 @@ namespace belnetor.Mde.Next.ViewModels
 					}
                     // Only a manual save asks for the update mode; every other mode uses Auto
                     // without a prompt.
-                    var soll_update_mode = belegSaveMode == BelegSaveMode.Manually ?
-						await GetSollBelegUpdateMode() :
+                    var soll_update_mode = belegSaveMode == BelegSaveMode.Saving ?
+						(await DialogService.ShowConfirmationDialogAsync(AppResources.ConfirmSaveBeleg) ? SollBelegUpdateMode.Auto : SollBelegUpdateMode.Abort) :
 						SollBelegUpdateMode.Auto;
 
 					if (soll_update_mode == SollBelegUpdateMode.Abort)
@@ -92,7 +93,8 @@ namespace belnetor.Mde.Next.ViewModels
 
 					// A minimized save skips the parts list request and, further down, the custom
 					// fields, load carrier and signature steps.
-					if (belegSaveMode != BelegSaveMode.Minimized)
+#if OTHER_VERSION // RequestSollBelegPpsStueckliste and a position-less RequestZielLagerplatz() exist nowhere
+					if (belegSaveMode != BelegSaveMode.AutoSaveIfRequired)
 						await MdeBuilder.RequestSollBelegPpsStueckliste();
 
 					var zielLgpl = await RequestZielLagerplatz();
@@ -103,8 +105,9 @@ namespace belnetor.Mde.Next.ViewModels
                     {
                         return;
                     }
+#endif
 
-                    if (belegSaveMode != BelegSaveMode.Minimized)
+                    if (belegSaveMode != BelegSaveMode.AutoSaveIfRequired)
 					{
 						/***************************************************/
 						/* Unterbrechen falls Benutzerdef. Felder eingegeben werden sollen. */
@@ -160,7 +163,7 @@ namespace belnetor.Mde.Next.ViewModels
                         // the save was not manual.
                         await Navigation.PopAsync();
                         _taskCompletionSource.SetResult(new BelegErfasungResultMessage(
-							ValidationMessageType.Info, AppResources.CaptionBelegSaved, belegSaveMode != BelegSaveMode.Manually));
+							ValidationMessageType.Info, AppResources.CaptionBelegSaved, belegSaveMode != BelegSaveMode.Saving));
                     }
                 }
             }
@@ -171,6 +174,5 @@ namespace belnetor.Mde.Next.ViewModels
                 ShowError(e.Message);
             }
         }
-#endif
     }
 }

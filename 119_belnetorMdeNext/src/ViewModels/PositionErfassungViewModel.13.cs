@@ -33,6 +33,7 @@ namespace belnetor.Mde.Next.ViewModels
 
 		public async Task<bool> Validate(ArtikelItem artItem, ArtikelVariantenItem artVariantItem, LagerplaetzeItem lagerPlatzItem)
 		{
+#if OTHER_VERSION // ArtikelMengenart.Online_Komm/Offline_Online_Komm (picking modes) exist nowhere in this version
 			// Purchase documents sync the article with the supplier only for Online_Komm and only
 			// when a recipient is set; an empty or whitespace recipient skips the sync.
 			if (MdeBuilder.MdeBelegart.IstEKBelegBool && Mengenart == ArtikelMengenart.Online_Komm && string.IsNullOrWhiteSpace(MdeBuilder.MdeBeleg.Empfaenger) == false)
@@ -55,6 +56,7 @@ namespace belnetor.Mde.Next.ViewModels
 				}.SyncArtikelWithKunde(artItem, artVariantItem, MdeBuilder.MdeBeleg.Empfaenger);
 			}
 
+#endif
 			// The position is built from the target (Soll) line before any validation, so a failed
 			// check below returns false without MdeBelegPosition having been replaced.
 			var pos = await MdeBuilder.InitMdebelegPosition(artItem, artVariantItem, lagerPlatzItem, MdeBelegPosition.SollBelegPosition);
@@ -149,7 +151,7 @@ namespace belnetor.Mde.Next.ViewModels
 				MdeBelegPosition = new MdeBelegPosition() { Parent = MdeBuilder.MdeBeleg };
 				// The placeholder with Parent set is replaced by the builder's suggestion; its
 				// user fields are then loaded fresh for that suggestion's class.
-				MdeBelegPosition = await MdeBuilder.SuggestNextPosition();
+				MdeBelegPosition = await MdeBuilder.SuggestNextPosition(new Behaviors.SuggestPositionBehavior());
 				MdeBelegPosition.UserDefinedFields = UserDefinedFieldsProvider.GetUserDefinedFields(SettingsService.LocalConnection, null, MdeBelegPosition.UserDefinedFieldsClassName);
 			}
 			else

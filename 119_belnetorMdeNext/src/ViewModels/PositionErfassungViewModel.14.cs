@@ -54,7 +54,7 @@ namespace belnetor.Mde.Next.ViewModels
                         // The storage place is set before SetArtikel because SetArtikel receives
                         // MdeBelegPosition.Lagerplatz as its argument.
                         MdeBelegPosition.SetLagerplatz(userInputCommandQueueItem.Lagerplatz);
-                        await SetArtikel(artikelItemVariantenItem.Item1, artikelItemVariantenItem.Item2, MdeBelegPosition.Lagerplatz);
+                        await Validate(artikelItemVariantenItem.Item1, artikelItemVariantenItem.Item2, MdeBelegPosition.Lagerplatz);
                         return;
                     }
                 }
@@ -111,11 +111,13 @@ namespace belnetor.Mde.Next.ViewModels
             // The storage place short name is also shown when setting 10019 is positive and the
             // document contains at least one reference withdrawal position, even when
             // VorschlagLagerplatzBool is off.
+#if OTHER_VERSION // no reference-withdrawal position type in this version's MdePositionsType
             if (MdeBuilder.MdeBelegart.GetProperty<short>(10019) > 0
                 && MdeBelegPosition.Lagerplatz != null
                 && MdeBelegPosition.Parent.Positionen
                     .Where(p => p.PosType == MdePositionsType.PositionsReferenzEntnahme).Count() > 0)
                 Kurzbezeichnung = MdeBelegPosition.Lagerplatz?.Kurzbezeichnung;
+#endif
 
             if (MdeBelegPosition != null)
                 await ShowPositionInfo(true);

@@ -42,8 +42,10 @@ namespace belnetor.Mde.Next.ViewModels
                 if (MdeBelegPosition == null)
                     return false;
 
+#if OTHER_VERSION // no serial-number position type in this version's MdePositionsType
                 else if (MdeBelegPosition.PosType == Mde.PosType.Seriennummer)
                     return true;
+#endif
 
                 else if (MdeBelegPosition?.ArtikelItem != null
                                 && MdeBelegPosition?.Lagerplatz != null
@@ -62,8 +64,10 @@ namespace belnetor.Mde.Next.ViewModels
                 if (MdeBelegPosition == null)
                     return false;
 
+#if OTHER_VERSION // no serial-number position type in this version's MdePositionsType
                 else if (MdeBelegPosition.PosType == Mde.PosType.Seriennummer)
                     return true;
+#endif
 
                 return false;
             }
@@ -87,7 +91,7 @@ namespace belnetor.Mde.Next.ViewModels
             this.Navigation = navigation;
             SelectLagerPlatzCommand = new AsyncCommand(async () =>
             {
-                await this.SubmitInput(this.SelectPosCommand, "Lagerplatz", "Lagerplatz");
+                await SetLagerplatz(MdeBelegPosition, await new LagerplatzDataProvider(Navigation).SearchAsync(manuelCall: true), false);
             });
 
             SubmitLagerPlatzCommand = new AsyncCommand(async () =>
@@ -97,6 +101,7 @@ namespace belnetor.Mde.Next.ViewModels
 
                 // The photo sequence runs only after a valid location and then goes on to the
                 // article input.
+#if OTHER_VERSION // photo sequence and process progress of another version (PhotoContent, ColdProcessProgress exist nowhere)
                 if (ok)
                 {
                     PhotoContent.StartPhotoSequenceIfNecessary(this, PositionPhotoType.AfterStorageLocationInput, MdeBuilder, true,
@@ -106,6 +111,7 @@ namespace belnetor.Mde.Next.ViewModels
                     return;
 
                 ColdProcessProgress.SetProcessStepProgressIfNecessary(DataProcessId.PositionInputLageOrt);
+#endif
             });
 
             SubmitArtikelCommand = new AsyncCommand(async () =>
@@ -115,12 +121,8 @@ namespace belnetor.Mde.Next.ViewModels
                 RefreshBezeichnungByRequest(ret);
                 // For an empty inventory location the serial-number step is marked instead of
                 // opening the position input.
-                if (this.LeerInventurLagerplatzVisible)
-                {
-                    ColdProcessProgress.SetProcessStepProgressIfNecessary(DataProcessId.PositionInputSerialnumber);
-                }
-                else
-                Navigation.GoToPositionEingabe(MdeBelegPosition, ProcessStepFlags.ProcessDefault);
+                if (!this.LeerInventurLagerplatzVisible)
+                    await HandleArtikelInput();
             });
 
             SubmitAutoArtikelCommand = new AsyncCommand(async () =>
@@ -136,7 +138,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             SaveBelegCommand = new AsyncCommand(async () =>
             {
-                await SaveBeleg(BelegSaveMode.Saving);
+                await SaveAllPositionsAsync(BelegSaveMode.Saving);
             });
 
             ShowMdeBelegKopfInfoCommand = new AsyncCommand(async () =>
@@ -153,12 +155,12 @@ namespace belnetor.Mde.Next.ViewModels
 
             OnlineProduktionStartCommand = new AsyncCommand(async () =>
             {
-                await HandleOnlineKommissionierungMode(MdePositionsType.ProduktionImWarenausgang);
+                await HandleOnlineKommissionierungMode(MdePositionsType.OnlineProduktionStart);
             });
 
             OnlineProduktionEndeCommand = new AsyncCommand(async () =>
             {
-                await AddKommissionierungEnde(null, null, 0, MdePositionsType.ProduktionsPosition);
+                await AddKommissionierungEnde(null, null, 0, MdePositionsType.OnlineProduktionEnde);
             });
 
             OnlineKomisionierungCommand = new AsyncCommand(async () =>
@@ -186,8 +188,8 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 // Books the empty inventory location as a serial-number position before opening
                 // the serial selection.
-                await MdeBuilder.AddOrUpdateSnPosition(null, Menge, true, false, true);
-                Navigation.GoToPositionSeSelection(MdeBelegPosition, ProcessStepFlags.ProcessDefault);
+                MdeBelegPosition.PosType = MdePositionsType.InventurLeerLagerplatz;
+                await AddPosition(MdeBelegPosition);
             });
             DeletePositionCommand = new AsyncCommand(async () =>
             {
@@ -208,8 +210,9 @@ namespace belnetor.Mde.Next.ViewModels
                 if (MdeBuilder.MdeBelegart.ArtikelZuLagerplatzModus.GetValueOrDefault() == 0)
                 {
                     // ArtikelZuLagerplatzModus is off...
-                    var ret = await this.SubmitInput(this.SelectPosCommand, "Artikel", "Artikel") ?? SubmitType.NoSubmit;
-                    RefreshBezeichnungByRequest(ret);
+                    var artVar = await new ArtikelDataProvider(Navigation).LookupAsync(manuelCall: true);
+                    if (artVar != null)
+                        await Validate(artVar.Item1, artVar.Item2, MdeBelegPosition?.Lagerplatz);
                 }
                 else
                 {                    
@@ -219,7 +222,9 @@ namespace belnetor.Mde.Next.ViewModels
 
             SelectMengeArtCommand = new AsyncCommand(async () =>
             {
+#if OTHER_VERSION // the quantity-kind picker of another version (SubmitInput exists nowhere)
                 await this.SubmitInput(this.SelectPosCommand, "MengenArt", "Menge");
+#endif
             });
 
             Mengenart = mdeBelegBuilder.Mengenart;
@@ -361,7 +366,7 @@ namespace belnetor.Mde.Next.ViewModels
                         }
                         var artVar = artVars.First();
                         // request feedback allways when multipel artikel selected
-                        if (!await this.SetArtikel(artVar.Item1, artVar.Item2, MdeBelegPosition.Lagerplatz))
+                        if (!await this.Validate(artVar.Item1, artVar.Item2, MdeBelegPosition.Lagerplatz))
                             return false;
 
                         RefreshBezeichnungByRequest(await MdeBuilder.ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArtikel, this.VENummer, MdeBelegPosition));
@@ -379,7 +384,7 @@ namespace belnetor.Mde.Next.ViewModels
                             break;
 
                         // request feedback before position is saved to keep FahrplanStop for this Position...
-                        if (!await this.SetArtikel(artVar.Item1, artVar.Item2, MdeBelegPosition.Lagerplatz))
+                        if (!await this.Validate(artVar.Item1, artVar.Item2, MdeBelegPosition.Lagerplatz))
                             return false;
 
                         RefreshBezeichnungByRequest(await MdeBuilder.ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArtikel, this.VENummer, MdeBelegPosition));
@@ -415,7 +420,7 @@ namespace belnetor.Mde.Next.ViewModels
 
                                 // request feedback before position is saved to keep FahrplanStop for this Position...
                                 if (ok)
-                                    ok = await SetArtikel(artVar.Item1, artVar.Item2, MdeBelegPosition.Lagerplatz);
+                                    ok = await Validate(artVar.Item1, artVar.Item2, MdeBelegPosition.Lagerplatz);
 
                                 if (ok)
                                 {
@@ -433,7 +438,7 @@ namespace belnetor.Mde.Next.ViewModels
 
                                     // Every pallet except the last is added with forceAdd, so only
                                     // the last one can ask for a target location by hand.
-                                    await this.ProcessPalette(item, forceAdd: i != resList.Count - 1);
+                                    await MdeBuilder.AddPalette(item, item.LagerPlatz ?? MdeBelegPosition?.Lagerplatz, MdeBelegPosition?.SollBelegPosition);
                                 }
 
                                 RefreshBezeichnungByRequest(await MdeBuilder.ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArtikel, this.VENummer, MdeBelegPosition));
@@ -459,32 +464,39 @@ namespace belnetor.Mde.Next.ViewModels
 
         private async Task HandleOnlineKommissionierungMode(MdePositionsType mdePositionsType)
         {
+#if OTHER_VERSION // ValidationProcessor.PaletteExpected exists nowhere
             if (MdeBuilder.Validator.PaletteExpected)
             {
                 MdeUserMessageBox.ShowMessage(AppResources.ErrorPaletteExpected, AppResources.Hint);
                 return;
             }
+#endif
             // Without a current position a new one is created first, and for a Sollbeleg the next
             // open position is proposed before picking starts.
             if (MdeBelegPosition == null)
             {
                 Kurzbezeichnung = "";
-                Menge = 0;
+                Menge = "0";
                 VENummer = "";
+#if OTHER_VERSION // MdeBelegBuilderBase.NewPosition exists nowhere
                 this.MdeBuilder.NewPosition(SetFocus);
+#endif
                 
                 if (this.MdeBuilder.MdeBelegart.IstSollBelegBool)
                 {
-                    await SuggestNextPosition(null);
+                    await SuggestNextPosition(new SuggestPositionBehavior());
                 }
             }
 
             // Queued article inputs are dropped, because the online picking flow takes over the
             // current position.
             UserInputCommandQueue.Clear();
+#if OTHER_VERSION // SavePosition, SubmitArtikelNummerAndBarcode, MdeBeleg.SaveMode/SaveAll exist nowhere
             var sp = SavePosition();
+#endif
             var mdePos = MdeBelegPosition;
 
+#if OTHER_VERSION // see above
             // When nothing is submitted, a changed position is still saved in batch mode before
             // returning.
             if ((await MdeBuilder.SubmitArtikelNummerAndBarcode(SetFocus)) == SubmitType.NoSubmit)
@@ -496,6 +508,7 @@ namespace belnetor.Mde.Next.ViewModels
                 }
                 return;
             }
+#endif
 
             inSubmit = true;
             bool ok = true;
@@ -512,7 +525,7 @@ namespace belnetor.Mde.Next.ViewModels
                 if (!res)
                 {
                     Kurzbezeichnung = "";
-                    Menge = 0;
+                    Menge = "0";
                     VENummer = "";
                     SetFocus?.Invoke(BelegConstants.ScannerArtikel);
                     _inKommProcess = false;
@@ -521,6 +534,7 @@ namespace belnetor.Mde.Next.ViewModels
 
                 // With MengeExpectedNotZero a quantity of zero stops picking, and the expectation
                 // is reset so the next input starts clean.
+#if OTHER_VERSION // ValidationProcessor.MengeExpectedNotZero/ResetMengeExpected exist nowhere
                 if (MdeBuilder.Validator.MengeExpectedNotZero && mdePos.Menge == 0d)
                 {
                     Kurzbezeichnung = "";
@@ -530,6 +544,7 @@ namespace belnetor.Mde.Next.ViewModels
                     ShowError(AppResources.ErrorMengeIsZero);
                     return;
                 }
+#endif
                 this.IsBusy = false;
 
                 lpItem = await this.RequestZielLagerplatz(mdePos, false);
@@ -537,13 +552,14 @@ namespace belnetor.Mde.Next.ViewModels
                 // storing same position again without changing all attributes
                 // in eventhandler - BelegartenSubmitEvents.SubmitOnlineKommissionierung
                 // to keep position at first place
+#if OTHER_VERSION // SavePosition and MdeBeleg.AddOrUpdatePosition exist nowhere
                 if (sp == MdeInputChangeResult.Change)
                     MdeBuilder.MdeBeleg.AddOrUpdatePosition(mdePos);
+#endif
 
                 if (ok)
-                    ok = await AddKommissionierungEnde(MdeBelegPosition.KommPalPosItem.GetCopy(),
-                        MdeBelegPosition.KommPalPosItem?.LadungstraegerItem?.Clone() as LadungstraegerItem,
-                        MdeBelegPosition.KommPalPosItem.LadeEinheiten, mdePositionsType);
+                    ok = await AddKommissionierungEnde(MdeBelegPosition.Referenzen.SelectMany(r => r.Paletten).LastOrDefault(),
+                        null, 0, mdePositionsType);
             }
             finally
             {
@@ -565,7 +581,7 @@ namespace belnetor.Mde.Next.ViewModels
             var ufSrv = new UserFieldsService(Navigation);
 
             var ufs = UserDefinedFieldsProvider.GetUserDefinedFields(SettingsService.LocalConnection, null, new MdeBelegPosition().UserDefinedFieldsClassName);
-            if (!await ufSrv.RequestUserFields(UserFieldAnzeigeModus.OnlyDefaultValues,
+            if (!await ufSrv.RequestUserFields(UserFieldAnzeigeModus.PositionFuellen,
                 MdeBuilder, MdeBelegPosition.UserDefinedFieldsClassName, ufs,
                 MdeBelegPosition, AppResources.CaptionUserFields, TitleCaption2))
                 return false;
@@ -601,12 +617,15 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 // Nothing is asked when the article is not provided; the finally block then clears
                 // the target location and moves focus back to the article field.
+#if OTHER_VERSION // IsArtikelBereitgestellt, Settings.ZielLagerplatzZwingend/JobDestinationAddress, BestandswirkungOut, FindZielLagerplatzFromPalette exist nowhere
                 bool res = await MdeBuilder.IsArtikelBereitgestellt(mdePos);
 
                 if (!res)
                     return null;
+#endif
 
                 mdePos.SetZielLagerplatz(null);
+#if OTHER_VERSION // see above
                 if (res && Settings.ZielLagerplatzZwingend && MdeBuilder.MdeBelegart.IstSollBelegBool
                     && MdeBuilder.MdeBelegart.BestandswirkungOut > 0)
                 {
@@ -616,15 +635,16 @@ namespace belnetor.Mde.Next.ViewModels
                 // With a job destination address configured no location is asked for here, so the
                 // method returns null.
                 if (string.IsNullOrWhiteSpace(Settings.JobDestinationAddress))
+#endif
                 {
                     if (ignoreKomProcess)
                     {
-                        lp = await this.SubmitInput(null, "Lagerplatz", "Online_Kommissionierung_Ende") as LagerplaetzeItem;
+                        lp = await new LagerplatzDataProvider(Navigation).SearchAsync(manuelCall: true);
                     }
                     else
                     {
                         this.IsBusy = false;
-                        lp = await this.SubmitInput(null, "Lagerplatz", "Lagerplatz") as LagerplaetzeItem;
+                        lp = await new LagerplatzDataProvider(Navigation).SearchAsync(manuelCall: true);
                     }
 
                     lpSet = lp != null;
@@ -656,6 +676,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
 
+#if OTHER_VERSION // other version of the save (MdeBeleg.SaveMode, MdeBelegeStack, CloseMode, KennzeichnungLadeEinheiten exist nowhere); built: SaveAllPositionsAsync in PositionErfassungViewModel.12.cs
         private async Task SaveBeleg(BelegSaveMode belegSaveMode)
         {
             if (!this.SeriennummerEntryVisible)
@@ -759,6 +780,7 @@ namespace belnetor.Mde.Next.ViewModels
                 InSaveMDeBeleg = false;
             }
         }
+#endif
 
 #if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls GetSollBelegUpdateMode
         private async Task<SollBelegUpdateMode> GetSollBelegUpdateMode()
@@ -1025,6 +1047,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
 
+#if OTHER_VERSION // other version of the pallet step (BelegPjStoreService, MapToMdePositions, bottom sheets exist nowhere); built: MdeBelegBuilderBase.AddPalette
         private async Task<bool> ProcessPalette(PalettenItem palItem, bool forceAdd = false)
         {
             if (System.Linq.Enumerable.Any(BelegPjStoreService.PositionenFlattern(palItem.Positionen)))
@@ -1159,6 +1182,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             return true;
         }
+#endif
 
         private async Task<bool> PositionAutoBestaetigen()
         {

@@ -106,19 +106,24 @@ namespace belnetor.Mde.Next.ViewModels
         async Task SetPosition(MdeBelegPosition pos, bool manual)
         {
             // Releases the storage location of the outgoing position before switching.
+#if OTHER_VERSION // SetLagerplatz(builder, …) and RestoreGescanntePosition exist nowhere
             MdeBelegPosition?.SetLagerplatz(MdeBuilder, null);
+#endif
 
             // Clearing first means the assignment below goes from null to pos, even when the same
             // position is chosen again.
             if (pos == MdeBelegPosition)
                 MdeBelegPosition = null;
 
+#if OTHER_VERSION // see above
             await MdeBuilder.RestoreGescanntePosition(pos);
+#endif
 
             MdeBelegPosition = pos;
             // With a null pos, the storage location has been released and nothing else is set.
             if (pos == null) return;
 
+#if OTHER_VERSION // VersandEinheit/ParentMdeVE/VERefCode on the position, ProcessSammelpaletteAufloesen, UpdateVeProperties exist nowhere
             if (string.IsNullOrEmpty(MdeBelegPosition.VersandEinheit))
             {
                 if (pos.ParentMdeVE != null && string.IsNullOrEmpty(MdeBelegPosition.ScanValue))
@@ -137,6 +142,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
 
             MdeBuilder.UpdateVeProperties(MdeBelegPosition);
+#endif
 
             // The scan value wins over the article number. It is cleared at the end, so it must be
             // copied here first.
@@ -145,17 +151,19 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 VENummerScanned = null;
             }
+#if OTHER_VERSION // LagerplaetzeItem.SetLagerplatz exists nowhere
             MdeBelegPosition.Lagerplatz?.SetLagerplatz(MdeBuilder, null);
+#endif
             OnPropertyChanged(nameof(MdeBelegPosition));
             OnPropertyChanged(nameof(BilderIconEnabled));
             OnPropertyChanged(nameof(BilderIconColor));
             OnPropertyChanged(nameof(InfoIconEnabled));
             OnPropertyChanged(nameof(InfoIconColor));
 
-            Kurzbezeichnung = MdeBelegPosition.GetArtikelBezeichnung1Kurz();
+            Kurzbezeichnung = MdeBelegPosition.Bezeichnung1;
             OnPropertyChanged(nameof(Kurzbezeichnung));
 
-            var ba = MdeBuilder.MdeBelegart.GetProperty(10003);
+            var ba = MdeBuilder.MdeBelegart.GetProperty<string>(10003);
             MengeBezeichnung = string.Format(AppResources.CaptionMenge, ba);
             if (MdeBuilder.MdeBelegart.IstInventurBool)
                 MengeBezeichnung = string.Format(AppResources.CaptionMenge, AppResources.InventurMengeBezeichnung);
@@ -232,7 +240,7 @@ namespace belnetor.Mde.Next.ViewModels
                 pal = await UserSelectPalette(pal, untieMischpaletten, mischpaletteAufloesenModus, true);
             }
 
-            bool res = await ProcessPalette(pal, false);
+            bool res = (await MdeBuilder.AddPalette(pal, pal.LagerPlatz ?? MdeBelegPosition?.Lagerplatz, MdeBelegPosition?.SollBelegPosition))?.Any() == true;
 
             OnPropertyChanged(nameof(PositionsCreatedVisible));
             OnPropertyChanged(nameof(PositionsCreated));
@@ -414,7 +422,7 @@ namespace belnetor.Mde.Next.ViewModels
                 if (lp == null && MdeBelegPosition.Lagerplatz != null)
                     lp = MdeBelegPosition.Lagerplatz;
 
-                bool artikelOk = await SetArtikel(artInit.Item1, artInit.Item2, lp);
+                bool artikelOk = await Validate(artInit.Item1, artInit.Item2, lp);
                 if (!artikelOk)
                 {
                     await SuggestNextPosition(new SuggestPositionBehavior
@@ -506,7 +514,9 @@ namespace belnetor.Mde.Next.ViewModels
                 if (seperatorId > -1)
                 {
                     VENummer = hibcc.Substring(0, seperatorId).Trim();
+#if OTHER_VERSION // MdeBelegPosition.ArtikelChargenNummer exists nowhere (batches are references here)
                     MdeBelegPosition.ArtikelChargenNummer = hibcc.Substring(seperatorId + 1).Trim();
+#endif
                     if(VENummer.EndsWith("%"))
                         VENummer = VENummer.Substring(0, VENummer.Length - 1);
                 }
@@ -521,7 +531,7 @@ namespace belnetor.Mde.Next.ViewModels
 
         async Task<bool> RequestSeriennummern(MdeBelegPosition mdeBelegPosition)
         {
-            var snHelper = new SeriennummerHelper();
+            var snHelper = new Builders.SeriennummerHelper();
             // A missing base quantity is passed as 0.
             return await snHelper.RequestSeriennummern(Navigation, MdeBuilder, mdeBelegPosition, mdeBelegPosition.MengeBasis ?? 0);
         }
@@ -543,6 +553,7 @@ namespace belnetor.Mde.Next.ViewModels
                 await SuggestNextPosition(new SuggestPositionBehavior { LagerplatzIdStartPoint = mdePos.LagerPlatzID, MultiPosVorschlag = 0 });
         }
 
+#if OTHER_VERSION // other version of the article step (MhdAblaufdatum, MengeF, KollektionsKZ, Rostfilmzeit, ChargenAbloesenPositionen exist nowhere); built: Validate in PositionErfassungViewModel.13.cs
         public async Task<bool> SetArtikel(ArtikelItem artItem, ArtikelVariantenItem artVariantItem, LagerplaetzeItem lagerPlatzItem)
         {
             // Pending batch replacements are consumed one per article. The first entry overrides
@@ -586,6 +597,7 @@ namespace belnetor.Mde.Next.ViewModels
             await AddPosition(mdePos);
             return true;
         }
+#endif
 
         private async Task<bool> ValidateMenge(decimal? menge)
         {

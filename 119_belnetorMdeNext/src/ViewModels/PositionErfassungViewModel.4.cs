@@ -108,7 +108,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
                         var showError = false;
                         var artikelSrv = new ArtikelService(Navigation);
                         var res =
-                            await artikelSrv.SearchAsync(0, 0, searchText: scannedPosition.Artikelnummer);
+                            await artikelSrv.SearchAsync(0, 0, search: scannedPosition.Artikelnummer);
                         if (res == null || res.Items == null ||
                             !res.Items.Any(a => a.Artikelnummer == MdeBelegPosition.Artikelnummer))
                             showError = true;
@@ -393,7 +393,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
             // cancelling discards the edits.
             MdeBelegPosition.UserDefinedFields = ufs;
 
-            await AfterPositionErfassungDone();
+            await AddPosition(MdeBelegPosition);
         }
         catch (BarCodeParserException bex)
         {

@@ -199,6 +199,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// Submit data
         /// </summary>
         /// <returns>Task</returns>
+#if OTHER_VERSION // other version: PosPickunitTransfer/PosKommSn, LadungstraegerItem.LadungstraegerArt, SaveBeleg(BelegSaveMode) exist nowhere; nothing calls Submit
         public async Task Submit(PositionsTyp mdePositionsType, string saveMode = null)
         {
             try
@@ -315,5 +316,6 @@ namespace belnetor.Mde.Next.ViewModels
                 OnPropertyChanged(nameof(OnlineProdBezeichnung));
             }
         }
+#endif
     }
 }

@@ -198,6 +198,7 @@ namespace belnetor.Mde.Next.ViewModels
         /// </summary>
         /// <param name="result"></param>
         /// <returns></returns>
+#if OTHER_VERSION // other version: BarCodeResult.GetCode, LagerParameter, OrderID, a 4-argument SetArtikel exist nowhere; nothing built calls SearchPalletInBestand
         public async Task<bool> SearchPalletInBestand(BarCodeResult result)
         {
             // Only the first pallet found in stock for the scanned code is used.
@@ -290,5 +291,6 @@ namespace belnetor.Mde.Next.ViewModels
             }
             return false;
         }
+#endif
     }
 }

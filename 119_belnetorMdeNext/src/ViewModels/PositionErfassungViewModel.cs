@@ -233,9 +233,8 @@ namespace belnetor.Mde.Next.ViewModels
             get => MdeBuilder.MdeBelegart.OnlinekommissionierungMasterModus == (short)OnlineKommMasterModus.Je_Artikel
                 && !MdeBuilder.InOnlineProduktionMode
                 && MdeBuilder.MdeBeleg.Positionen.Count > 0
-                && ((!_inKommProcess && MdeBuilder.MdeBeleg.Positionen.LastOrDefault()?.PosType == MdePositionsType.VEStart)
-                || (MdeBuilder.MdeBeleg.Positionen.LastOrDefault()?.PosType == MdePositionsType.VEEnde
-                || (MdeBuilder.MdeBeleg.Positionen.LastOrDefault()?.PosType == MdePositionsType.VEInventur)));
+                && ((!_inKommProcess && MdeBuilder.MdeBeleg.Positionen.LastOrDefault()?.PosType == MdePositionsType.KommissionierungStart)
+                || MdeBuilder.MdeBeleg.Positionen.LastOrDefault()?.PosType == MdePositionsType.KommissionierungEnde);
             set => OnPropertyChanged("ShowOnlineKommMaster");
         }
         public string OnlineKommBezeichnung => _inKommProcess ? AppResources.CaptionVeAbschliessen : AppResources.CaptionVeStarten;

@@ -94,7 +94,7 @@ namespace belnetor.Mde.Next.Views
 
                     foreach (PalettenBestandItem item in items.Select(a => a.PalettenBestandItem))
                     {
-                        var pos = new MdeBelegPosition { PosType = MdePositionsType.PositionsManual };
+                        var pos = new MdeBelegPosition { PosType = MdePositionsType.Palette };
                         pos.UserDefinedFields = UserDefinedFieldsProvider.GetUserDefinedFields(_settingsService.LocalConnection, null, pos.UserDefinedFieldsClassName);
                         builder.AddPosition(pos);
 
@@ -114,7 +114,7 @@ namespace belnetor.Mde.Next.Views
                         var mdeBelegService = new MdeBelegService(this.Navigation);
                         // The page closes only after the save returns. If the save throws, the
                         // error is shown and the user stays on the page with the selection intact.
-                        await mdeBelegService.SaveBeleg(builder.MdeBeleg, SollBelegUpdateMode.IntegerAdd, SollBelegSperrMode.Check);
+                        await mdeBelegService.SaveBeleg(builder.MdeBeleg, SollBelegUpdateMode.None, SollBelegSperrMode.None);
                         await this.Navigation.PopAsync();
 
                         new MdeBaseViewModel().ShowInfo(AppResources.CaptionBelegSaved);

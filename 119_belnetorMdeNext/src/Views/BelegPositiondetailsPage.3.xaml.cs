@@ -32,7 +32,6 @@ namespace belnetor.Mde.Next.Views
             return _artikelBestand;
         }
 
-#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SubstructReservierungChargenBestandAsync
         private async Task<Dictionary<string, ArtikelBestandItem>> SubstructReservierungChargenBestandAsync()
         {
             if (_chargenBestand != null && _chargenBestand.Any()) return _chargenBestand;
@@ -53,9 +52,7 @@ namespace belnetor.Mde.Next.Views
             _chargenBestand = _artikelBestand;
             return _chargenBestand;
         }
-#endif
 
-#if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls SubstructReservierungSeriennummernBestandAsync
         private async Task<Dictionary<string, ArtikelBestandItem>> SubstructReservierungSeriennummernBestandAsync()
         {
             if (_serienNrBestand != null && _serienNrBestand.Any()) return _serienNrBestand;
@@ -71,7 +68,6 @@ namespace belnetor.Mde.Next.Views
             _serienNrBestand = _artikelBestand;
             return _serienNrBestand;
         }
-#endif
 
         private async Task InitUserFields()
         {

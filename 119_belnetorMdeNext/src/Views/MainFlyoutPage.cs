@@ -146,7 +146,7 @@ namespace belnetor.Mde.Next.Views
                                 // Falls modale Artikelauswahl gewünscht 
                                 belegart.Artikeln.Clear();
                                 var baDp = new BelegartenArtikelDataProvider (Navigation);
-                                belegart.Artikeln.AddRange(await baDp.Get (belegart.Kennzeichen) as IEnumerable<BelegartenArtikelItem>);
+                                belegart.Artikeln.AddRange(await baDp.Get (belegart.Kennzeichen) as IEnumerable<MdeBelegartenArtikelItem>);
                             }
 
                             // Prepare must finish before StartWorkflow. Errors from either are

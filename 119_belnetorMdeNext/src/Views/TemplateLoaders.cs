@@ -1,3 +1,4 @@
+using System.Threading.Tasks;
 using Xamarin.Forms;
 
 // The cell factories that the code-built InitializeComponent pieces (*.2.xaml.cs) name, joined
@@ -129,5 +130,17 @@ namespace belnetor.Mde.Next.Views
         private object LoadVaterPaletteTemplate() => LoadPaletteItemTemplate();
         private object LoadMischPaletteTemplate() => LoadPaletteItemTemplate();
         private object LoadPalettePositionTemplate() => CreatePaletteItemTemplate().CreateContent();
+    }
+}
+
+namespace belnetor.Mde.Next.Views
+{
+    public partial class BelegPositiondetailsPage
+    {
+        // The stock loaders the tabs call, joined to the pieces that load the stock and take off
+        // the reservations (BelegPositiondetailsPage.3).
+        private Task InitArtikelBestandData() => SubstructReservierungArtikelBestandAsync();
+        private Task InitChargenBestandData() => SubstructReservierungChargenBestandAsync();
+        private Task InitSerienNrBestand() => SubstructReservierungSeriennummernBestandAsync();
     }
 }

@@ -1,13 +1,16 @@
 // Stand-in: the headless platform's build of Xamarin.Essentials (what a device head brings in
 // place of the package's netstandard build), with only the members the MdeNext app calls.
-// Preferences persist as JSON in the app data directory; the camera hands out the pictures that
+// Preferences persist as a text file in the app data directory; the camera hands out the pictures that
 // Platform.Camera holds (as a person taking photos would), none means the person cancelled.
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.IO;
 using System.Threading.Tasks;
-using Newtonsoft.Json;
+using System.Globalization;
+using System.Linq;
+
+[assembly: System.Reflection.AssemblyVersion("1.0.0.0")]
 
 namespace Xamarin.Essentials
 {
@@ -53,51 +56,66 @@ namespace Xamarin.Essentials
         static readonly object _lock = new object();
         static Dictionary<string, string> _values = new Dictionary<string, string>();
 
-        static string FilePath => Path.Combine(Platform.AppData, "preferences.json");
+        static string FilePath => Path.Combine(Platform.AppData, "preferences.txt");
 
+        // One line per key: key TAB value (invariant text; tabs and line breaks escaped).
         internal static void Load()
         {
             lock (_lock)
-                _values = File.Exists(FilePath)
-                    ? JsonConvert.DeserializeObject<Dictionary<string, string>>(File.ReadAllText(FilePath)) ?? new Dictionary<string, string>()
-                    : new Dictionary<string, string>();
+            {
+                _values = new Dictionary<string, string>();
+                if (!File.Exists(FilePath)) return;
+                foreach (var line in File.ReadAllLines(FilePath))
+                {
+                    var i = line.IndexOf('\t');
+                    if (i > 0) _values[Unescape(line.Substring(0, i))] = Unescape(line.Substring(i + 1));
+                }
+            }
         }
 
-        static T Get<T>(string key, T defaultValue)
+        static void Save() =>
+            File.WriteAllLines(FilePath, _values.Select(kv => Escape(kv.Key) + "\t" + Escape(kv.Value)));
+
+        static string Escape(string s) => s.Replace("\\", "\\\\").Replace("\t", "\\t").Replace("\n", "\\n").Replace("\r", "\\r");
+        static string Unescape(string s) => s.Replace("\\r", "\r").Replace("\\n", "\n").Replace("\\t", "\t").Replace("\\\\", "\\");
+
+        static T Get<T>(string key, T defaultValue, Func<string, T> parse)
         {
             lock (_lock)
-                return _values.TryGetValue(key, out var s) && s != null ? JsonConvert.DeserializeObject<T>(s) : defaultValue;
+                return _values.TryGetValue(key, out var s) ? parse(s) : defaultValue;
         }
 
-        static void Set<T>(string key, T value)
+        static void Store(string key, string value)
         {
             lock (_lock)
             {
                 if (value == null) _values.Remove(key);
-                else _values[key] = JsonConvert.SerializeObject(value);
-                File.WriteAllText(FilePath, JsonConvert.SerializeObject(_values, Formatting.Indented));
+                else _values[key] = value;
+                Save();
             }
         }
 
+        static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
+
         public static bool ContainsKey(string key) { lock (_lock) return _values.ContainsKey(key); }
-        public static void Remove(string key) => Set<string>(key, null);
-        public static void Clear() { lock (_lock) { _values.Clear(); File.WriteAllText(FilePath, "{}"); } }
+        public static void Remove(string key) => Store(key, null);
+        public static void Clear() { lock (_lock) { _values.Clear(); Save(); } }
 
-        public static string Get(string key, string defaultValue) => Get<string>(key, defaultValue);
-        public static bool Get(string key, bool defaultValue) => Get<bool>(key, defaultValue);
-        public static int Get(string key, int defaultValue) => Get<int>(key, defaultValue);
-        public static double Get(string key, double defaultValue) => Get<double>(key, defaultValue);
-        public static float Get(string key, float defaultValue) => Get<float>(key, defaultValue);
-        public static long Get(string key, long defaultValue) => Get<long>(key, defaultValue);
-        public static DateTime Get(string key, DateTime defaultValue) => Get<DateTime>(key, defaultValue);
+        public static string Get(string key, string defaultValue) => Get(key, defaultValue, s => s);
+        public static bool Get(string key, bool defaultValue) => Get(key, defaultValue, bool.Parse);
+        public static int Get(string key, int defaultValue) => Get(key, defaultValue, s => int.Parse(s, Inv));
+        public static double Get(string key, double defaultValue) => Get(key, defaultValue, s => double.Parse(s, Inv));
+        public static float Get(string key, float defaultValue) => Get(key, defaultValue, s => float.Parse(s, Inv));
+        public static long Get(string key, long defaultValue) => Get(key, defaultValue, s => long.Parse(s, Inv));
+        public static DateTime Get(string key, DateTime defaultValue) => Get(key, defaultValue, s => DateTime.FromBinary(long.Parse(s, Inv)));
 
-        public static void Set(string key, string value) => Set<string>(key, value);
-        public static void Set(string key, bool value) => Set<bool>(key, value);
-        public static void Set(string key, int value) => Set<int>(key, value);
-        public static void Set(string key, double value) => Set<double>(key, value);
-        public static void Set(string key, float value) => Set<float>(key, value);
-        public static void Set(string key, long value) => Set<long>(key, value);
-        public static void Set(string key, DateTime value) => Set<DateTime>(key, value);
+        public static void Set(string key, string value) => Store(key, value);
+        public static void Set(string key, bool value) => Store(key, value.ToString());
+        public static void Set(string key, int value) => Store(key, value.ToString(Inv));
+        public static void Set(string key, double value) => Store(key, value.ToString("R", Inv));
+        public static void Set(string key, float value) => Store(key, value.ToString("R", Inv));
+        public static void Set(string key, long value) => Store(key, value.ToString(Inv));
+        public static void Set(string key, DateTime value) => Store(key, value.ToBinary().ToString(Inv));
     }
 
     public static class AppInfo

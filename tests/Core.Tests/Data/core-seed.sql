@@ -7,7 +7,7 @@ INSERT INTO USysSecurityUser (UserName, Name) VALUES ('hans', 'Hans Lager')
 GO
 INSERT INTO ELBELORMitarbeiter (Mandant, Nummer, UserName, Name) VALUES (1, 'M-0042', 'hans', 'Hans Lager')
 GO
-INSERT INTO KHKMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250203821, 0, '*', '12', 0)
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250203821, 0, '*', '12', 0)
 GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Basismengeneinheit) VALUES (1, 'A-100', 'Schrauben M8', 'Stk')
 GO

@@ -53,7 +53,7 @@ namespace belnetor.Mde.App.Host
 
                 // QueryFirst throws when the procedure returns no rows, which ends up in the catch
                 // below.
-                IDictionary<string, string> result = (IDictionary<string, string>)cn.QueryFirst(
+                IDictionary<string, object> result = (IDictionary<string, object>)cn.QueryFirst(
                     sp,
                     new { inp = input }, commandType: CommandType.StoredProcedure);
 
