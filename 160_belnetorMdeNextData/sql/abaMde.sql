@@ -500,6 +500,7 @@ CREATE TABLE abaMdeBelege (
     FarbeIdHex varchar(255) NULL,
     Standort varchar(255) NULL,
     Arbeitsplatz varchar(255) NULL,
+    MdeBelPosID int NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (MachineID, Mandant, SessionID, MdeBelID)
 )

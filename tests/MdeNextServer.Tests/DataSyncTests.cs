@@ -23,7 +23,7 @@ public class DataSyncTests(ServerFixture server)
         using var conn = new SqliteConnection($"Data Source={file};Pooling=False");
         conn.Open();
         using var cmd = conn.CreateCommand();
-        cmd.CommandText = "select FarbeIdHex from abaMdeFarben";
+        cmd.CommandText = "select FarbeIdHex from abaMdeFarben where ID = 1";
         Assert.Equal("#FF0000", cmd.ExecuteScalar());
     }
 
@@ -39,5 +39,24 @@ public class DataSyncTests(ServerFixture server)
         var text = await data.Content.ReadAsStringAsync();
         Assert.Contains("\"Table\":\"abaMdeFarben\"", text);
         Assert.Contains("#FF0000", text);
+    }
+
+    [Fact]
+    public async Task Only_rows_changed_after_the_bookmark_are_handed_out()
+    {
+        var bookmark = await server.Client.PostAsJsonAsync($"api/datasync/{ServerFixture.Conn}/Bookmark", Request);
+        var since = JsonDocument.Parse(await bookmark.Content.ReadAsStringAsync()).RootElement.GetProperty("bookmark").GetInt64();
+        using (var conn = server.Connection.GetDbConnection())
+        {
+            conn.Open();
+            using var cmd = conn.CreateCommand();
+            cmd.CommandText = "insert into abaMdeFarben (ID, FarbeId, Bezeichnung, FarbeIdHex) values (2, 65280, 'Gruen', '#00FF00')";
+            cmd.ExecuteNonQuery();
+        }
+
+        var data = await server.Client.PostAsJsonAsync($"api/datasync/{ServerFixture.Conn}/Data", new { AppName = "belnetor.mde.next", AppVersion = "1.0", Bookmark = since });
+        var text = await data.Content.ReadAsStringAsync();
+        Assert.Contains("#00FF00", text);
+        Assert.DoesNotContain("#FF0000", text);
     }
 }

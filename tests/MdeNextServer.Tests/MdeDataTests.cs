@@ -25,6 +25,9 @@ public class MdeDataTests(ServerFixture server)
         cmd.CommandText = "select Menge from abaMdeBelegePositionen where MachineID = 'DEV1' and MdeBelID = 5005";
         Assert.Equal(3m, Convert.ToDecimal(cmd.ExecuteScalar()));
 
+        var erfasst = await server.Client.GetFromJsonAsync<System.Text.Json.JsonElement>($"api/MdeData/erfasstebelege/{ServerFixture.Conn}?user=mde1");
+        Assert.Contains(erfasst.EnumerateArray(), b => b.GetProperty("mdeBelID").GetInt64() == 5005);
+
         // The app clears the error state under "api/clearerror".
         (await server.Client.PostAsync($"api/clearerror/{ServerFixture.Conn}?sessionId=7&machineId=DEV1&mdeBelId=5005", null)).EnsureSuccessStatusCode();
         cmd.CommandText = "select MdeWarnungen from abaMdeBelege where MachineID = 'DEV1' and MdeBelID = 5005";

@@ -8,14 +8,12 @@ namespace MdeNextServer.Tests;
 
 /// <summary>
 /// The server as Program joins it, on a fresh SQLite file (through the SQL Server stand-in) that holds the
-/// schema of the folders the server reads (NNN/sql, ERP DDL of the stand-in) and seed.sql; the global
-/// connection and connection "belnetor_1" both point at it.
+/// schema as the host stand-in creates it (its ERP DDL, then every NNN_*/sql script in folder order) and seed.sql;
+/// the global connection and connection "belnetor_1" both point at it.
 /// </summary>
 public sealed class ServerFixture : IDisposable
 {
     public const string Conn = "belnetor_1";
-    public static readonly string[] SchemaFolders =
-        { "stubs/RenlarexHost", "168_belnetorData/sql", "117_belnetorDataSync/sql", "160_belnetorMdeNextData/sql", "153_belnetorMdeNextServer/sql", "110_belnetorWaage/sql" };
 
     public string DataDir { get; } = Directory.CreateTempSubdirectory("mdenext").FullName;
     public WebApplicationFactory<belnetor.MdeNext.Server.Program> Factory { get; }
@@ -27,14 +25,16 @@ public sealed class ServerFixture : IDisposable
         Environment.SetEnvironmentVariable(SqlConnection.DataFolderVariable, DataDir);
         File.Delete(Path.Combine(AppContext.BaseDirectory, "belnetor.Data"));
         var root = RepoRoot();
-        var scripts = SchemaFolders.Select(f => Path.Combine(root, f)).Where(Directory.Exists)
+        var scripts = Directory.GetDirectories(root, "???_*").Select(d => Path.Combine(d, "sql")).Where(Directory.Exists)
+            .OrderBy(d => d, StringComparer.Ordinal)
             .SelectMany(d => Directory.GetFiles(d, "*.sql").OrderBy(f => f, StringComparer.Ordinal))
-            .Append(Path.Combine(AppContext.BaseDirectory, "seed.sql"));
+            .Prepend(Path.Combine(root, "stubs/RenlarexHost/ErpSchema.sql"));
         using (var conn = Connection.GetDbConnection())
         {
             conn.Open();
             foreach (var file in scripts)
-                RunScript(conn, File.ReadAllText(file));
+                RunScript(conn, File.ReadAllText(file), skipFailures: true);
+            RunScript(conn, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "seed.sql")));
         }
         Factory = new WebApplicationFactory<belnetor.MdeNext.Server.Program>();
         Client = Factory.CreateClient();
@@ -42,8 +42,11 @@ public sealed class ServerFixture : IDisposable
         Client.PostAsJsonAsync("api/connections/Add", Connection).Result.EnsureSuccessStatusCode();
     }
 
-    /// <summary>Runs a T-SQL script, batch by batch (batches separated by GO lines).</summary>
-    public static void RunScript(System.Data.IDbConnection conn, string script)
+    /// <summary>
+    /// Runs a T-SQL script, batch by batch (batches separated by GO lines). Schema scripts skip a failing batch as the
+    /// host stand-in does (a table two folders both create, a statement the stand-in cannot run).
+    /// </summary>
+    public static void RunScript(System.Data.IDbConnection conn, string script, bool skipFailures = false)
     {
         foreach (var batch in Regex.Split(script, @"^\s*GO\s*;?\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
         {
@@ -55,9 +58,8 @@ public sealed class ServerFixture : IDisposable
             {
                 cmd.ExecuteNonQuery();
             }
-            catch (Exception) when (Regex.IsMatch(batch, @"^\s*CREATE\s+(PROCEDURE|PROC|FUNCTION)\b", RegexOptions.Multiline | RegexOptions.IgnoreCase))
+            catch (Exception) when (skipFailures)
             {
-                // Procedures and functions that the stand-in cannot hold; the jobs calling them fail.
             }
         }
     }

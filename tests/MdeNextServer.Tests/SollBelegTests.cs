@@ -72,6 +72,8 @@ public class SollBelegTests(ServerFixture server)
     {
         var vorgang = await server.Client.GetFromJsonAsync<JsonElement>($"api/Vorgang/get/{ServerFixture.Conn}?bereich=VK&vorId=801");
         Assert.Equal("Kunde Nord", vorgang.GetProperty("ktoMatchcode").GetString());
+        var gefunden = await server.Client.GetFromJsonAsync<JsonElement>($"api/Vorgang/search/{ServerFixture.Conn}?bereich=VK&Page=1&PageSize=10&Search=Nord");
+        Assert.Contains(gefunden.GetProperty("items").EnumerateArray(), v => v.GetProperty("empfaenger").GetString() == "D10001");
 
         var beleg = await server.Client.GetFromJsonAsync<JsonElement>($"api/MdeSollBeleg/GetAbfVorgangSollBeleg/{ServerFixture.Conn}/VK/WE/D10001/801/30");
         Assert.Equal(801, beleg.GetProperty("vorgangID").GetInt32());

@@ -11,7 +11,12 @@ INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung
 GO
 INSERT INTO ELBELORMitarbeiter (Mandant, Nummer, UserName, Name, Matchcode, Aktiv, Kartennummer) VALUES (1, '4711', 'mde1', 'Maria Muster', 'MUSTER', -1, 'K-4711')
 GO
-INSERT INTO abaMdeUser (UserName, Description, Mitarbeiternummer, Aktiv, Standort) VALUES ('mde1', 'Lager 1', '4711', -1, NULL)
+-- Captured documents of a user (abaMdeUser.IstBelegView).
+CREATE VIEW abavwTestErfassteBelege AS
+SELECT b.Mandant, b.MachineID, b.SessionID, b.MdeBelID, b.MdeErfasser, b.MdeBelegart AS Feld1, b.Empfaenger AS Feld2, b.MdeWarnungen AS Meldung
+FROM abaMdeBelege b WHERE b.IstSollBeleg = 0
+GO
+INSERT INTO abaMdeUser (UserName, Description, Mitarbeiternummer, Aktiv, Standort, IstBelegView) VALUES ('mde1', 'Lager 1', '4711', -1, NULL, 'abavwTestErfassteBelege')
 GO
 INSERT INTO abaMdeFarben (ID, FarbeId, Bezeichnung, FarbeIdHex) VALUES (1, 255, 'Rot', '#FF0000')
 GO

@@ -485,7 +485,7 @@ namespace belnetor.Mde.Next.ViewModels
         private async Task<MdeArbeitsplatzItem> SubmitArbeitsplatzData()
         {
             var serverTimeVal = await new DateTimeServerSyncValidator().ValidateAsync(null, DateTime.Now);
-            if (serverTimeVal.Type != 0)
+            if (serverTimeVal.Type != ValidationMessageType.Valid)
             {
                 ShowError(serverTimeVal.Message);
                 return null;
@@ -509,7 +509,7 @@ namespace belnetor.Mde.Next.ViewModels
                 if (online)
                 {
                     var serverTimeVal = await new DateTimeServerSyncValidator().ValidateAsync(null, DateTime.Now);
-                    if (serverTimeVal.Type != 0)
+                    if (serverTimeVal.Type != ValidationMessageType.Valid)
                     {
                         ShowError(serverTimeVal.Message);
                         return null;

@@ -96,8 +96,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             SubmitLagerPlatzCommand = new AsyncCommand(async () =>
             {
-                
-                bool ok = await HandleLagerPlatzInput();
+                await LoadLagerplatz();
 
                 // The photo sequence runs only after a valid location and then goes on to the
                 // article input.

@@ -225,5 +225,7 @@ namespace Renlarex.OfficeLine.Engine
     public class UserDefinedFieldCollection : List<UserDefinedField>
     {
         public UserDefinedField this[string name] => Find(f => string.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase));
+
+        public bool Contains(string name) => this[name] != null;
     }
 }

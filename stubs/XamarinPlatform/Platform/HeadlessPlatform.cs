@@ -49,6 +49,37 @@ namespace belnetor.Mde.Next.Headless
             DependencyService.RegisterSingleton<Services.IUpdateService>(new UpdateServiceProxy());
         }
 
+        /// <summary>
+        /// What a head's LoadApplication does: makes the app current, starts it, and shows its pages as a
+        /// renderer would — a page pushed on a NavigationPage appears and the one below disappears, a
+        /// popped page disappears and the one below appears again (pages await this to hand on results).
+        /// </summary>
+        public static void LoadApplication(Application app)
+        {
+            Application.Current = app;
+            app.DescendantAdded += (s, e) => { if (e.Element is NavigationPage nav) Show(nav); };
+            if (app.MainPage is FlyoutPage flyout && flyout.Detail is NavigationPage detail) Show(detail);
+            else if (app.MainPage is NavigationPage main) Show(main);
+            app.SendStart();
+        }
+
+        static void Show(NavigationPage nav)
+        {
+            nav.Pushed += (s, e) =>
+            {
+                var stack = nav.Navigation.NavigationStack;
+                if (stack.Count > 1) stack[stack.Count - 2].SendDisappearing();
+                e.Page.SendAppearing();
+            };
+            nav.Popped += (s, e) => { e.Page.SendDisappearing(); nav.CurrentPage?.SendAppearing(); };
+            nav.PoppedToRoot += (s, e) =>
+            {
+                foreach (var page in ((PoppedToRootEventArgs)e).PoppedPages) page.SendDisappearing();
+                nav.CurrentPage?.SendAppearing();
+            };
+            nav.CurrentPage?.SendAppearing();
+        }
+
         // DependencyService keeps its first registration; these hand on to the current Init's services.
         sealed class DeviceServiceProxy : Data.Services.IDeviceService
         {
