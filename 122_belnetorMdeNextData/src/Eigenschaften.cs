@@ -226,11 +226,11 @@ namespace belnetor.Mde.Next.Data
         None = Ok,
         Valid = Ok,
         SUCCESS = Ok,
+        Information = Ok,
         Confirm = Confirmation,
         Ask = Confirmation,
         Question = Confirmation,
         ERROR = Error,
-        Information = Info,
         Warning = Info,
         WARNING = Info
     }

@@ -27,9 +27,8 @@ var bin = args.Length > 6 ? args[6] : "HL-01";
 var article = args.Length > 7 ? args[7] : "A-100";
 var quantity = args.Length > 8 ? args[8] : "3";
 var storage = Path.Combine(Path.GetTempPath(), "mdenext-example");
+if (Directory.Exists(storage)) Directory.Delete(storage, true);   // a new device: no settings, no local database
 
-if (Environment.GetEnvironmentVariable("MDE_DEBUG") == "1")
-    AppDomain.CurrentDomain.FirstChanceException += (s, e) => Console.WriteLine($"DEBUG {e.Exception.GetType().Name}: {e.Exception.Message}\n{new System.Diagnostics.StackTrace(1, false).ToString().Split('\n').Take(8).Aggregate("", (a, b) => a + " | " + b.Trim())}");
 HeadlessPlatform.Init(storage);
 var app = new App();
 HeadlessPlatform.LoadApplication(app);
@@ -51,7 +50,33 @@ void PrintMessages()
     var messages = Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages;
     lock (messages)
         for (; shown < messages.Count; shown++)
-            Console.WriteLine($"  app shows {messages[shown].Kind}: {messages[shown].Text}");
+            Console.WriteLine($"  app shows {messages[shown].Kind} ({messages[shown].BackgroundColor.ToHex()}): {messages[shown].Text}");
+}
+
+// A search list the app opens (bins, articles): the person confirms the entry the filter found.
+async Task PickInList()
+{
+    var page = await WaitFor<SearchableSelectItemPage>();
+    await Task.Delay(300);
+    dynamic list = page.BindingContext;
+    Console.WriteLine($"  list '{list.Title}' filtered by '{list.Filter}'");
+    ((System.Windows.Input.ICommand)list.SubmitCommand).Execute(null);
+}
+
+// A question the app asks in a popup: the person answers yes.
+async Task AnswerYes(int seconds = 20)
+{
+    for (var i = 0; i < seconds * 10; i++)
+    {
+        if (Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage dialog)
+        {
+            Console.WriteLine($"  app asks: {dialog.GetType().Name}, answered yes");
+            dialog.YesCommand.Execute(null);
+            return;
+        }
+        await Task.Delay(100);
+    }
+    throw new TimeoutException("no question was asked");
 }
 
 Console.WriteLine($"App started, first page: {Top().GetType().Name}");
@@ -106,6 +131,7 @@ Console.WriteLine($"Capture page open: {vm.TitleCaption1} / {vm.TitleCaption2}")
 // The entry shows the scanned text (…Scanned) and the value the steps work on; a scan sets both.
 vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
 vm.SubmitLagerPlatzCommand.Execute(null);
+await PickInList();
 await Task.Delay(1500);
 vm.VENummer = vm.VENummerScanned = article;
 vm.SubmitArtikelCommand.Execute(null);
@@ -117,6 +143,13 @@ PrintMessages();
 Console.WriteLine($"Positions captured: {vm.MdeBuilder.MdeBeleg.Positionen.Count}: "
     + string.Join("; ", vm.MdeBuilder.MdeBeleg.Positionen.Select(p => $"{p.Artikelnummer} {p.Menge} {p.Mengeneinheit} @ {p.KurzbezeichnungLagerplatz}")));
 vm.SaveBelegCommand.Execute(null);
+await AnswerYes();
 await Task.Delay(3000);
 PrintMessages();
 Console.WriteLine($"After save the app shows: {Top().GetType().Name}");
+
+// 5. My last documents (flyout "IstBelege"): what the server now holds for this user.
+var erfasst = await new belnetor.Mde.Next.DataProviders.MdeBelegDataProvider(Top().Navigation).GetErfassteBelege();
+foreach (var b in erfasst)
+    Console.WriteLine($"Server holds document {b.MdeBelID} from {b.MachineID}: {b.AnzahlPositionen} position(s), status {b.BelegStatus} {b.Meldung}");
+PrintMessages();

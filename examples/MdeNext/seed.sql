@@ -142,3 +142,10 @@ INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, 
 GO
 INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, Aktiv) VALUES (1, 'WE', 'mde1', 'AP1', -1)
 GO
+UPDATE ELBELORLagerorte SET Aktiv = -1 WHERE Mandant = 1 AND Lagerkennung = 'HL'
+GO
+-- units of measure on the device (the colli count reads the package unit's kind there)
+INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaMengeneinheiten')
+GO
+INSERT INTO abaMengeneinheiten (ME, IstGewichtseinheit, Umrechungsfaktor) VALUES ('Krt', 0, 1)
+GO

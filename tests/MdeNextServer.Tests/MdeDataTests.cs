@@ -33,4 +33,21 @@ public class MdeDataTests(ServerFixture server)
         cmd.CommandText = "select MdeWarnungen from abaMdeBelege where MachineID = 'DEV1' and MdeBelID = 5005";
         Assert.Equal(DBNull.Value, cmd.ExecuteScalar());
     }
+
+    [Fact]
+    public async Task A_position_is_added_to_a_document_and_deleted_again_without_its_header()
+    {
+        var position = new { Mandant = 1, MachineID = "SERVER", SessionID = 1, MdeBelID = 1001L, MdeBelPosID = 3, Artikelnummer = "A-100", AuspraegungID = 0, Menge = 1m, MengeBasis = 1m };
+        (await server.Client.PostAsJsonAsync($"api/MdeData/savebelegposition/{ServerFixture.Conn}", new[] { position })).EnsureSuccessStatusCode();
+        using var conn = server.Connection.GetDbConnection();
+        conn.Open();
+        using var cmd = conn.CreateCommand();
+        cmd.CommandText = "select count(*) from abaMdeBelegePositionen where MachineID = 'SERVER' and MdeBelID = 1001 and MdeBelPosID = 3";
+        Assert.Equal(1L, Convert.ToInt64(cmd.ExecuteScalar()));
+
+        (await server.Client.PostAsJsonAsync($"api/MdeData/deletebelegposition/{ServerFixture.Conn}", new[] { position })).EnsureSuccessStatusCode();
+        Assert.Equal(0L, Convert.ToInt64(cmd.ExecuteScalar()));
+        cmd.CommandText = "select count(*) from abaMdeBelege where MachineID = 'SERVER' and MdeBelID = 1001";
+        Assert.Equal(1L, Convert.ToInt64(cmd.ExecuteScalar()));
+    }
 }

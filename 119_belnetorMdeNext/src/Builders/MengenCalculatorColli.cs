@@ -77,7 +77,7 @@ namespace belnetor.Mde.Next.Builders
             var mengeBasis = ueberliefert.GetMengeBasis(menge, mengenart);
 
             // Partial packages count as a full package, so 2.1 packages yields 3.
-            return (int)Math.Ceiling(ueberliefert.GetMenge(mengeBasis, _meItem.Mengeart));
+            return (int)Math.Ceiling(ueberliefert.GetMenge(mengeBasis, _meItem.Mengeart, true));
         }
 
         public decimal? GetMenge(decimal mengeBasis)

@@ -7,27 +7,43 @@ using System.Linq;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.Shared.RealTimeData.Common;
 
-namespace Renlarex.Shared.RealTimeData.Common
+namespace Renlarex.Shared.RealTimeData.Common.Enumerations
 {
+    /// <summary>The value type of a named parameter (each name the code uses is its own type).</summary>
     public enum DataTypeSimple
     {
         String = 0,
-        Text = String,
-        LocaleNeutralString = String,
-        Password = String,
-        Integer = 1,
-        Int = Integer,
-        Int32 = Integer,
-        Int16 = Integer,
-        Long = 2,
-        Decimal = 3,
-        Double = 4,
-        Number = Double,
-        Boolean = 5,
-        Bool = Boolean,
-        DateTime = 6,
-        Date = DateTime
+        Text,
+        STRING,
+        varChar,
+        LocaleNeutralString,
+        Password,
+        DoParameter_TypeCharacter,
+        Integer,
+        Int,
+        Int16,
+        tInt16,
+        Int32,
+        varInt,
+        DoParameter_TypeInt,
+        Long,
+        Decimal,
+        DECIMAL,
+        Double,
+        DoubleString,
+        Number,
+        Boolean,
+        Bool,
+        tBoolean,
+        DateTime,
+        Date,
+        Dependency
     }
+}
+
+namespace Renlarex.Shared.RealTimeData.Common
+{
+    using Renlarex.Shared.RealTimeData.Common.Enumerations;
 
     public class NamedParameter
     {

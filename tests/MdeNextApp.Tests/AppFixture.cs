@@ -1,0 +1,132 @@
+using System;
+using System.Collections;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Http;
+using System.Net.Http.Json;
+using System.Net.Sockets;
+using System.Text.RegularExpressions;
+using System.Threading;
+using System.Threading.Tasks;
+using belnetor.Mde.Next;
+using belnetor.Mde.Next.Headless;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Xamarin.Forms;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>
+    /// The MdeNext server (153, its Program on a free port of 127.0.0.1, database: the schema scripts and the seeds of
+    /// tests/MdeNextServer.Tests and examples/MdeNext) and the app started on the headless platform, set up as a
+    /// person would (server address, connection from the list, database download) and logged in as mde1 at AP1.
+    /// </summary>
+    public sealed class AppFixture
+    {
+        public string DataDir { get; } = Directory.CreateTempSubdirectory("mdenext-app").FullName;
+        public int Port { get; }
+        public App App { get; }
+        public SettingsPageViewModel Settings { get; }
+        public string LocalDatabase { get; }
+
+        public AppFixture()
+        {
+            Environment.SetEnvironmentVariable("BELNETOR_TRIPLEDES_KEY", Convert.ToBase64String(RandomNumberGenerator(24)));
+            Environment.SetEnvironmentVariable("BELNETOR_TRIPLEDES_IV", Convert.ToBase64String(RandomNumberGenerator(8)));
+            Environment.SetEnvironmentVariable("BELNETOR_SQLSERVER_DATA", DataDir);
+            CreateServerDatabase();
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            Port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            File.Delete(Path.Combine(AppContext.BaseDirectory, "belnetor.Data"));
+            new Thread(() => belnetor.MdeNext.Server.Program.Main(new[] { "--urls", $"http://127.0.0.1:{Port}", "--applicationName", "belnetor.MdeNext.Server" })) { IsBackground = true }.Start();
+            using (var http = new HttpClient { BaseAddress = new Uri($"http://127.0.0.1:{Port}/") })
+            {
+                var conn = new { Server = DataDir, Database = "belnetor", User = "sa", ManId = 1 };
+                for (var i = 0; ; i++)
+                    try { Ok(http.PostAsJsonAsync("api/connections/AttachGlobal", conn).Result); break; }
+                    catch (AggregateException) when (i < 100) { Thread.Sleep(200); }
+                Ok(http.PostAsJsonAsync("api/connections/Add", conn).Result);
+            }
+
+            HeadlessPlatform.Init(Path.Combine(DataDir, "device"));
+            App = new App();
+            HeadlessPlatform.LoadApplication(App);
+            Settings = (SettingsPageViewModel)Top.BindingContext;
+            Task.Run(SetupAndLogin).Wait();
+            LocalDatabase = Settings.SelectedConnection.GetDatabaseFullFilePath();
+        }
+
+        static void Ok(HttpResponseMessage response)
+        {
+            if (!response.IsSuccessStatusCode)
+                throw new HttpRequestException($"{response.RequestMessage.RequestUri}: {(int)response.StatusCode} {response.Content.ReadAsStringAsync().Result}");
+        }
+
+        static byte[] RandomNumberGenerator(int n) => System.Security.Cryptography.RandomNumberGenerator.GetBytes(n);
+
+        async Task SetupAndLogin()
+        {
+            Settings.IpAdress = "127.0.0.1";
+            Settings.Port = Port;
+            var choose = Settings.GetConnectionsCommand.ExecuteAsync();
+            var list = (await WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
+            list.SelectedItem = ((IList)list.ItemsSource)[0];
+            await choose;
+            await Settings.SyncDatabaseCommand.ExecuteAsync();
+            var login = (LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext;
+            login.UserName = "mde1";
+            login.Password = "geheim";
+            login.Arbeitsplatz = "AP1";
+            await login.LoginCommand.ExecuteAsync();
+            await WaitFor<BelegartPage>();
+        }
+
+        public Page Top => ((NavigationPage)((MainFlyoutPage)App.MainPage).Detail).CurrentPage;
+
+        public async Task<T> WaitFor<T>() where T : Page
+        {
+            for (var i = 0; i < 300; i++)
+            {
+                if (Top is T page) return page;
+                await Task.Delay(100);
+            }
+            throw new TimeoutException($"{typeof(T).Name} did not open (showing {Top.GetType().Name})");
+        }
+
+        void CreateServerDatabase()
+        {
+            var root = AppContext.BaseDirectory;
+            while (!Directory.Exists(Path.Combine(root, "153_belnetorMdeNextServer"))) root = Path.GetDirectoryName(root);
+            var scripts = Directory.GetDirectories(root, "???_*").Select(d => Path.Combine(d, "sql")).Where(Directory.Exists)
+                .OrderBy(d => d, StringComparer.Ordinal)
+                .SelectMany(d => Directory.GetFiles(d, "*.sql").OrderBy(f => f, StringComparer.Ordinal))
+                .Prepend(Path.Combine(root, "stubs/RenlarexHost/ErpSchema.sql"));
+            using var conn = new belnetor.Data.DataConnection { Server = DataDir, Database = "belnetor", ManId = 1, User = "sa" }.GetDbConnection();
+            conn.Open();
+            foreach (var file in scripts)
+                Run(conn, file, skipFailures: true);
+            Run(conn, Path.Combine(root, "tests/MdeNextServer.Tests/seed.sql"));
+            Run(conn, Path.Combine(root, "examples/MdeNext/seed.sql"));
+        }
+
+        // A T-SQL script batch by batch (GO lines); schema scripts skip a batch the stand-in cannot run, as the host does.
+        static void Run(System.Data.IDbConnection conn, string file, bool skipFailures = false)
+        {
+            foreach (var batch in Regex.Split(File.ReadAllText(file), @"^\s*GO\s*;?\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
+            {
+                if (string.IsNullOrWhiteSpace(Regex.Replace(batch, @"--[^\n]*", ""))) continue;
+                using var cmd = conn.CreateCommand();
+                cmd.CommandText = batch;
+                try { cmd.ExecuteNonQuery(); }
+                catch (Exception) when (skipFailures) { }
+            }
+        }
+    }
+
+    [CollectionDefinition("app")]
+    public class AppCollection : ICollectionFixture<AppFixture> { }
+}

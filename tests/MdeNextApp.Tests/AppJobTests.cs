@@ -1,0 +1,160 @@
+using System;
+using System.Collections;
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Extensions.Data;
+using belnetor.Extensions.Data.FromSage;
+using Xamarin.Forms;
+using belnetor.Mde.Next;
+using belnetor.Mde.Next.Builders;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.Data.Services;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Validators;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Microsoft.Extensions.DependencyInjection;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>The app's jobs as a person drives them on the started app, against the started server.</summary>
+    [Collection("app")]
+    public class AppJobTests(AppFixture app)
+    {
+        static ISettingsService SettingsService => Startup.ServiceProvider.GetService<ISettingsService>();
+
+        [Fact]
+        public void DeviceSetupChoosesTheConnectionAndDownloadsItsDatabase()
+        {
+            Assert.Equal("belnetor_1", app.Settings.SelectedConnection.Name);
+            using var local = app.Settings.SelectedConnection.GetDbConnection(DatabaseEngine.SQLite);
+            Assert.Equal("geheim", local.QuerySingle<string>("select Password from abaMdeUser where UserName = 'mde1'"));
+        }
+
+        [Fact]
+        public async Task LoginOpensTheUsersDocumentTypes()
+        {
+            Assert.Equal("mde1", SettingsService.MdeUser.UserName);
+            Assert.Equal("AP1", SettingsService.MdeUser.Arbeitsplatz);
+            var types = await app.WaitFor<BelegartPage>();
+            var items = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>();
+            Assert.Equal(new[] { "UM", "WE" }, items.Select(i => i.Belegart.Kennzeichen).OrderBy(k => k));
+        }
+
+        // One stock-movement capture as a person works the page: bin (confirmed in the list the app opens), article, quantity, save.
+        async Task CaptureUM(string bin, string article, string menge)
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            var um = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == "UM");
+            types.BelegartTapped(um.Belegart);
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            Console.WriteLine($"DBG positions={vm.MdeBuilder.MdeBeleg.Positionen.Count} saveEnabled={vm.SaveEnabled} popups={Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Count} lp={vm.MdeBelegPosition?.Lagerplatz?.Kurzbezeichnung} art={vm.MdeBelegPosition?.Artikelnummer} " + string.Join(";", Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Select(pp => pp.GetType().Name + ":" + string.Join(" | ", pp.Descendants().OfType<Label>().Select(l => l.Text)))));
+            vm.SaveBelegCommand.Execute(null);
+            for (var i = 0; i < 100 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
+                await Task.Delay(100);
+            ((DialogBasePopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last()).YesCommand.Execute(null);
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+        }
+
+        System.Data.IDbConnection Server() => new belnetor.Data.DataConnection { Server = app.DataDir, Database = "belnetor", ManId = 1, User = "sa" }.GetDbConnection();
+        const string SavedPositions = "select p.Artikelnummer, p.Menge, p.LagerPlatzID, b.MdeBelegkennzeichen, b.Bearbeiter from abaMdeBelegePositionen p "
+            + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where p.MachineID = 'HEADLESS-01' and p.Menge = @menge";
+
+        [Fact]
+        public async Task StockMovementCapturesAPositionAndSavesItOnTheServer()
+        {
+            await CaptureUM("HL-01", "A-100", "3");
+
+            using var server = Server();
+            var pos = server.QuerySingle(SavedPositions, new { menge = 3 });
+            Assert.Equal(("A-100", 3m, 10L, "UM", "mde1"), ((string)pos.Artikelnummer, (decimal)pos.Menge, (long)pos.LagerPlatzID, (string)pos.MdeBelegkennzeichen, (string)pos.Bearbeiter));
+        }
+
+        [Fact]
+        public async Task OfflineCaptureIsKeptOnTheDeviceAndUploadedBySync()
+        {
+            app.Settings.Online = false;
+            try
+            {
+                await CaptureUM("HL-02", "A-100", "7");
+                using (var local = app.Settings.SelectedConnection.GetDbConnection(DatabaseEngine.SQLite))
+                    Assert.Equal(7m, local.QuerySingle<decimal>("select Menge from abaMdeBelegePositionen where Menge = 7"));
+                using (var server = Server())
+                    Assert.Empty(server.Query(SavedPositions, new { menge = 7 }));
+            }
+            catch { foreach (var m in Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages) Console.WriteLine("MSG " + m.Text); foreach (var pp in Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack) Console.WriteLine("POPUP " + pp.GetType().Name + " " + string.Join(" | ", pp.Descendants().OfType<Label>().Select(l => l.Text))); throw; }
+            finally { app.Settings.Online = true; }
+
+            ((MainFlyoutPage)app.App.MainPage).MenuPage.Sync.SendClicked();
+            for (var i = 0; i < 100 && !Server().Query(SavedPositions, new { menge = 7 }).Any(); i++)
+                await Task.Delay(100);
+            var pos = Server().QuerySingle(SavedPositions, new { menge = 7 });
+            Assert.Equal(("A-100", 11L, "UM"), ((string)pos.Artikelnummer, (long)pos.LagerPlatzID, (string)pos.MdeBelegkennzeichen));
+        }
+
+        [Fact]
+        public void ColliCountRoundsPartPackagesUp()
+        {
+            // 12 pieces a carton (the sales unit); the article names the sales unit as its colli kind
+            var artikel = new ArtikelItem { Artikelnummer = "A-100", Basismengeneinheit = "Stk", Verkaufsmengeneinheit = "Krt", UmrechnungsfaktorVK = 12 };
+            artikel.UserDefinedFields.Add(new UserDefinedField { Field = "USER_MengeArtColli", Type = UserDefinedFieldTypEnum.Short, Value = (short)ArtikelMengenart.Verkauf });
+            var pos = new MdeBelegPosition { ArtikelItem = artikel };
+            var colli = new MengenCalculatorColli(null, pos);
+
+            Assert.Equal(3, colli.GetAnzahlCollies(25, ArtikelMengenart.Basis));
+            Assert.Equal(3m, colli.GetMenge(25));
+            Assert.Equal(24m, colli.GetMengeBasis(new[] { new MdeBelegPositionReferenzColli(), new MdeBelegPositionReferenzColli() }));
+        }
+
+        [Fact]
+        public void BuilderFactoryDispatchesOnTheDocumentTypesFlags()
+        {
+            // the factory is internal to the app: called as the document-type page calls it
+            var factory = typeof(MdeBelegBuilderBase).Assembly.GetType("belnetor.Mde.Next.Builders.MdeBuilderFactory").GetMethod("GetMdeBuilder");
+            MdeBelegBuilderBase Build(Action<MdeBelegartenItem> set)
+            {
+                var belegart = new MdeBelegartenItem { Kennzeichen = "T", Bezeichnung = "Test" };
+                set(belegart);
+                try { return (MdeBelegBuilderBase)factory.Invoke(null, new object[] { app.Top.Navigation, belegart }); }
+                catch (System.Reflection.TargetInvocationException e) { throw e.InnerException; }
+            }
+
+            Assert.IsType<MdeBuilderPpsZeitBatch>(Build(b => { b.ZeiterfassungModus = -3; b.IstPPSBool = true; }));
+            Assert.IsType<MdeBelegBuilderPps>(Build(b => { b.IstPPSBool = true; b.IstLagerbewegungBool = true; }));
+            Assert.IsType<MdeBelegBuilderInventur>(Build(b => { b.IstLagerbewegungBool = true; b.IstInventurBool = true; }));
+            Assert.IsType<MdeBelegBuilderLager>(Build(b => b.IstLagerbewegungBool = true));
+            Assert.IsType<MdeBelegBuilderAbf>(Build(b => { b.IstEKBeleg = -1; b.IstSonderBelegBool = true; }));
+            Assert.Throws<NotImplementedException>(() => Build(b => { }));
+        }
+
+        [Fact]
+        public async Task ZeroQuantityIsWarnedOrRefusedAsTheDocumentTypeSays()
+        {
+            var builder = new MdeBelegBuilderBase(app.Top.Navigation, new MdeBelegartenItem { Kennzeichen = "T" });
+            var validator = new MengeInputZeroValidator();
+
+            Assert.Equal(ValidationMessageType.Valid, (await validator.ValidateAsync(builder, 0m)).Type);
+            builder.MdeBelegart.Eigenschaften[10025] = "1";
+            Assert.Equal(ValidationMessageType.Warning, (await validator.ValidateAsync(builder, 0m)).Type);
+            builder.MdeBelegart.Eigenschaften[10025] = "2";
+            Assert.Equal(ValidationMessageType.Error, (await validator.ValidateAsync(builder, 0m)).Type);
+            Assert.Equal(ValidationMessageType.Valid, (await validator.ValidateAsync(builder, 5m)).Type);
+        }
+    }
+}
