@@ -106,8 +106,8 @@ namespace belnetor.Mde.Next.Data
                                                            manId,
                                                            input = "%" + input.Search + "%",
                                                            inputArtikel = "%" + search + "%",
-                                                           input.Page,
-                                                           input.PageSize
+                                                           page = input.Page,
+                                                           pageSize = input.PageSize
                                                        }).ToList();
 
 
@@ -299,8 +299,8 @@ namespace belnetor.Mde.Next.Data
                                                                new
                                                                {
                                                                    manId,
-                                                                   input.Page,
-                                                                   input.PageSize
+                                                                   page = input.Page,
+                                                                   pageSize = input.PageSize
                                                                },trans);
 
             var result = new SearchResult<ArtikelItem>

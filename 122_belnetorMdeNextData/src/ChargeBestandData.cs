@@ -49,7 +49,7 @@ namespace belnetor.Mde.Next.Data
             // by gain that column only then.
             if (DatabaseState.HasRvb)
                 stmt += " and c.AuspraegungID = b.AuspraegungID";
-            stmt += @" where b.Mandant = @mandant and b.Artikelnummer = @artikel and b.AuspraegungID = @auspraegungID";
+            stmt += @" where b.Mandant = @mandant and b.Artikelnummer = @artikel and b.AuspraegungID = @auspraegungId";
             if (platzId != 0)
                 stmt += " and b.lagerplatzid = @platzId";
             stmt += " group by b.Mandant, b.Artikelnummer, b.AuspraegungID, b.Charge, b.Verfallsdatum";

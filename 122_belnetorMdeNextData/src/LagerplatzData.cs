@@ -15,9 +15,9 @@ namespace belnetor.Mde.Next.Data
         /// second key lookup.
         /// </summary>
         public static LagerplaetzeItem Get(IDbConnection conn, IDbTransaction trans, short manId, int platzId) {
-            var lp = conn.SelectByKey<LagerplaetzeItem>(new { platzId = platzId, manId = manId }, trans);
+            var lp = conn.SelectByKey<LagerplaetzeItem>(new { PlatzID = platzId, Mandant = manId }, trans);
             if (lp == null) return null;
-            lp.Lagerort = conn.SelectByKey<LagerorteItem>(new { lagerkennung = lp.Lagerkennung, manId = manId }, trans);
+            lp.Lagerort = conn.SelectByKey<LagerorteItem>(new { Lagerkennung = lp.Lagerkennung, Mandant = manId }, trans);
             return lp;
         }
 

@@ -13,7 +13,7 @@ namespace belnetor.Mde.Next.Data
             // Returns rows for the given Kennzeichen and the '*' wildcard rows; sorting descending
             // puts specific Kennzeichen before '*' for ordinary letters and digits.
             var sql = "Select * from abaMdeBelegartenArtikel a where a.Aktiv = -1 and a.Mandant = @Mandant and a.Kennzeichen in (@Kennzeichen, '*') order by Kennzeichen desc";
-            return conn.Query<MdeBelegartenArtikelItem>(sql, new { Mandant = manId, kennzeichen = kennzeichen }, trans);
+            return conn.Query<MdeBelegartenArtikelItem>(sql, new { Mandant = manId, Kennzeichen = kennzeichen }, trans);
         }
     }
 }

@@ -35,7 +35,7 @@ namespace belnetor.Mde.Next.Data
 
         public static MdeBeleg Get(IDbConnection conn, IDbTransaction trans, short manId, int sessionId, string machineId, long mdeBelId)
         {
-            var item = conn.SelectByKey<MdeBeleg>(new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
+            var item = conn.SelectByKey<MdeBeleg>(new { Mandant = manId, SessionID = sessionId, MachineID = machineId, MdeBelID = mdeBelId }, trans);
             if (item == null)
                 return null;
 
@@ -109,7 +109,7 @@ namespace belnetor.Mde.Next.Data
             {
                 // Stays null if the referenced planned document no longer exists. Then no planned
                 // data is touched.
-                targetSollBeleg = conn.SelectByKey<MdeBeleg>(new { item.Mandant, item.ReferenzSessionId, item.ReferenzMachineId, item.ReferenzMdeBelId }, trans);
+                targetSollBeleg = conn.SelectByKey<MdeBeleg>(new { item.Mandant, SessionID = item.ReferenzSessionId, MachineID = item.ReferenzMachineId, MdeBelID = item.ReferenzMdeBelId }, trans);
                 if (targetSollBeleg != null)
                 {
                     // Beleg locks the whole planned document as edited. Position only stamps the
@@ -129,7 +129,7 @@ namespace belnetor.Mde.Next.Data
 
                         foreach (var id in ids)
                         {
-                            var sbPos = conn.SelectByKey<MdeBelegPosition>(new { item.Mandant, item.ReferenzSessionId, item.ReferenzMachineId, item.ReferenzMdeBelId, MdeBelPosId = id.GetValueOrDefault() }, trans);
+                            var sbPos = conn.SelectByKey<MdeBelegPosition>(new { item.Mandant, SessionID = item.ReferenzSessionId, MachineID = item.ReferenzMachineId, MdeBelID = item.ReferenzMdeBelId, MdeBelPosID = id.GetValueOrDefault() }, trans);
                             if (sbPos == null)
                                 continue;     // Sollbelegposition gelöscht
 
@@ -251,7 +251,7 @@ namespace belnetor.Mde.Next.Data
             sql += "delete from abaMdeBelegePositionenReferenzPal where " + _clause + ";";
             sql += "delete from abaMdeBelegePositionenReferenzPalCollis where " + _clause + ";";
 
-            conn.Execute(sql, new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
+            conn.Execute(sql, new { Mandant = manId, SessionID = sessionId, MachineID = machineId, MdeBelID = mdeBelId }, trans);
         }
 
         public static void ClearError(IDbConnection conn, IDbTransaction trans, short manId, int sessionId, string machineId, long mdeBelId)
@@ -266,13 +266,13 @@ namespace belnetor.Mde.Next.Data
             sql += " update abaMdeBelegePositionenReferenzSn set MdeFehler = NULL, MdeWarnungen = NULL where " + _clause + ";";
             sql += " update abaMdeBelegePositionenReferenzPal set MdeFehler = NULL, MdeWarnungen = NULL where " + _clause + ";";
 
-            conn.Execute(sql, new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
+            conn.Execute(sql, new { Mandant = manId, SessionID = sessionId, MachineID = machineId, MdeBelID = mdeBelId }, trans);
         }
 
         public static void DeletePositions(IDbConnection conn, IDbTransaction trans, IEnumerable<MdeBelegPosition> mdePosns)
         {
             var whereDelete =
-                "Mandant = @Mandant and SessionId = @SessionID and MachineID = @MachineID and MdeBelID = @MdeBelID and MdeBelPosId = @mdeBelPosId";
+                "Mandant = @Mandant and SessionId = @SessionID and MachineID = @MachineID and MdeBelID = @MdeBelID and MdeBelPosId = @MdeBelPosID";
 
             var sql = "delete from " + TableBeleg + " where " + whereDelete + ";";
             sql += "delete from abaMdeBelegePositionen where " + whereDelete + ";";
@@ -490,7 +490,7 @@ namespace belnetor.Mde.Next.Data
             if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 sql = sql.Replace("with (readuncommitted)", "");
 
-            var query = conn.Query<MdeBelegPosition>(sql, new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
+            var query = conn.Query<MdeBelegPosition>(sql, new { Mandant = manId, SessionID = sessionId, MachineID = machineId, MdeBelID = mdeBelId }, trans);
 
             return query;
         }

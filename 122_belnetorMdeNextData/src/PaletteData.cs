@@ -236,7 +236,7 @@ namespace belnetor.Mde.Next.Data
                 {
                     {"Mandant", palette.Mandant},
                     {"Versandeinheit", palette.VaterVersandeinheit},
-                    {"BelegJahr", palette.VaterBelegjahr}
+                    {"Belegjahr", palette.VaterBelegjahr}
                 };
             var result = conn.SelectByKey<PalettenItem>(prms, trans);
 

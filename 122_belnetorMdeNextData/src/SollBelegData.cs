@@ -16,7 +16,7 @@ namespace belnetor.Mde.Next.Data
 
     public static MdeBeleg Get(IDbConnection conn, IDbTransaction trans, short manId, int sessionId, string machineId, long mdeBelId)
     {
-      var ret = Extensions.Data.DapperIntegration.SelectByKey<MdeBeleg>(conn, new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
+      var ret = Extensions.Data.DapperIntegration.SelectByKey<MdeBeleg>(conn, new { Mandant = manId, SessionID = sessionId, MachineID = machineId, MdeBelID = mdeBelId }, trans);
       if (ret == null)
         return null;
 
@@ -59,7 +59,7 @@ namespace belnetor.Mde.Next.Data
         beleg.SperrStatus = 1;
 
         sql = "update abaMdeBelege Set InBearbeitung = @InBearbeitung, SperrStatus = @SperrStatus" +
-          " where Mandant = @Mandant and SessionId = @SessionId and MachineId = @MachineId and MdeBelId = @MdeBelId";
+          " where Mandant = @Mandant and SessionId = @SessionID and MachineId = @MachineID and MdeBelId = @MdeBelID";
         conn.Execute(sql, beleg, trans);
       }
     }
@@ -95,7 +95,7 @@ namespace belnetor.Mde.Next.Data
       lock (lockerBelegPosition)
       {
         var sql = @"select Mandant, SessionId, MachineID, MdeBelID, MdeBelPosID, SperrStatus, InBearbeitung from abaMdeBelegePositionen " +
-            " where Mandant = @manId and SessionId = @sessionId and MachineId = @machineId and MdeBelId = @mdeBelId and MdeBelPosID = @mdeBelPosID";
+            " where Mandant = @manId and SessionId = @sessionId and MachineId = @machineId and MdeBelId = @mdeBelId and MdeBelPosID = @mdeBelPosId";
 
         var beleg = conn.QueryFirstOrDefault<MdeBelegPosition>(sql, new { manId, sessionId, machineId, mdeBelId, mdeBelPosId }, trans) ?? throw new NotFoundException("Sollbeleg not found!");
 
@@ -108,7 +108,7 @@ namespace belnetor.Mde.Next.Data
         beleg.SperrStatus = 1;
 
         sql = "update abaMdeBelegePositionen Set InBearbeitung = @InBearbeitung, SperrStatus = @SperrStatus" +
-          " where Mandant = @Mandant and SessionId = @SessionId and MachineId = @MachineId and MdeBelId = @MdeBelId and MdeBelPosID = @mdeBelPosId";
+          " where Mandant = @Mandant and SessionId = @SessionID and MachineId = @MachineID and MdeBelId = @MdeBelID and MdeBelPosID = @MdeBelPosID";
         conn.Execute(sql, beleg, trans);
       }
     }
@@ -136,7 +136,7 @@ namespace belnetor.Mde.Next.Data
             sql = "update abaMdeBelege Set InBearbeitung = @InBearbeitung, SperrStatus = @SperrStatus" +
 
 
-                          " where Mandant = @Mandant and SessionId = @SessionId and MachineId = @MachineId and MdeBelId = @MdeBelId";
+                          " where Mandant = @Mandant and SessionId = @SessionID and MachineId = @MachineID and MdeBelId = @MdeBelID";
             conn.Execute(sql, beleg, trans);
           }
         }
@@ -167,7 +167,7 @@ namespace belnetor.Mde.Next.Data
 
           sql = "update abaMdeBelege Set InBearbeitung = @InBearbeitung, SperrStatus = @SperrStatus" +
 
-                        " where Mandant = @Mandant and SessionId = @SessionId and MachineId = @MachineId and MdeBelId = @MdeBelId";
+                        " where Mandant = @Mandant and SessionId = @SessionID and MachineId = @MachineID and MdeBelId = @MdeBelID";
           conn.Execute(sql, beleg, trans);
         }
 

@@ -1251,7 +1251,8 @@ CREATE TABLE abaTmpMDEGescanntePositionen (
     Bestandswirkung smallint NULL,
     IstLagerUmbuchung smallint NULL,
     Seriennummer varchar(255) NULL,
-    Empfaenger varchar(255) NULL
+    Empfaenger varchar(255) NULL,
+    [Timestamp] rowversion
 )
 GO
 CREATE TABLE abaTmpMDEIgnoreLagerBestand (

@@ -118,3 +118,19 @@ FROM ELBELORArtikelStueckliste s
 INNER JOIN ELBELORArtikel a ON a.Mandant = s.Mandant AND a.Artikelnummer = s.Element
 WHERE s.Mandant = @Mandant AND s.Stueckliste = @Artikelnummer
 GO
+
+-- Captured documents of a user (MdeBelegeListData.GetErfassteBelegeHeaders reads the view named in
+-- abaMdeUser.IstBelegView): one row per document with the list columns of the app.
+CREATE VIEW abavwMdeErfassteBelege AS
+SELECT b.Mandant, b.SessionID, b.MachineID, b.MdeBelID, b.MdeErfasser,
+       b.MdeBelegart AS Feld1, CONVERT(varchar(10), b.Belegdatum, 104) AS Feld2, b.Empfaenger AS Feld3,
+       b.Referenznummer AS Feld4, b.MdeBelegkennzeichen AS Feld5,
+       ISNULL(b.ReferenzBelID, 0) AS ReferenzBelID, ISNULL(b.VorgangID, 0) AS ReferenzVorID,
+       (SELECT COUNT(*) FROM abaMdeBelegePositionen p WHERE p.Mandant = b.Mandant AND p.SessionID = b.SessionID
+          AND p.MachineID = b.MachineID AND p.MdeBelID = b.MdeBelID) AS AnzahlPositionen,
+       b.InBearbeitung,
+       CASE WHEN ISNULL(b.MdeFehler, '') <> '' THEN 3 WHEN b.IstVerarbeitet = -1 THEN 2 ELSE 1 END AS BelegStatus,
+       b.MdeFehler AS Meldung, b.FarbeIdHex
+FROM abaMdeBelege b
+WHERE ISNULL(b.IstSollBeleg, 0) = 0
+GO

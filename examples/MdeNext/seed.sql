@@ -124,6 +124,8 @@ INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaMdeBelegeP
 GO
 INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaMdeBelegePositionenReferenzCollis')
 GO
+INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaMdeBelegePositionenReferenzPalCollis')
+GO
 INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaTmpMDEGescanntePositionen')
 GO
 INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaDictionaryLanguages')
@@ -148,4 +150,9 @@ GO
 INSERT INTO abaSyncDefinitionTables (AppId, TableName) VALUES (2, 'abaMengeneinheiten')
 GO
 INSERT INTO abaMengeneinheiten (ME, IstGewichtseinheit, Umrechungsfaktor) VALUES ('Krt', 0, 1)
+GO
+-- the ERP user field the app shows as memo of an article (PositionInfoMemoViewModel reads it)
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MdeMemo', 12, 'MDE-Memo', 255, -1, 0, 0, 0)
+GO
+UPDATE ELBELORArtikel SET Lagerfuehrung = -1 WHERE Mandant = 1 AND Artikelnummer = 'A-100'
 GO

@@ -63,7 +63,6 @@ namespace MdeNextApp.Tests
             vm.Menge = menge;
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
-            Console.WriteLine($"DBG positions={vm.MdeBuilder.MdeBeleg.Positionen.Count} saveEnabled={vm.SaveEnabled} popups={Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Count} lp={vm.MdeBelegPosition?.Lagerplatz?.Kurzbezeichnung} art={vm.MdeBelegPosition?.Artikelnummer} " + string.Join(";", Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Select(pp => pp.GetType().Name + ":" + string.Join(" | ", pp.Descendants().OfType<Label>().Select(l => l.Text)))));
             vm.SaveBelegCommand.Execute(null);
             for (var i = 0; i < 100 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
                 await Task.Delay(100);
@@ -98,7 +97,6 @@ namespace MdeNextApp.Tests
                 using (var server = Server())
                     Assert.Empty(server.Query(SavedPositions, new { menge = 7 }));
             }
-            catch { foreach (var m in Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages) Console.WriteLine("MSG " + m.Text); foreach (var pp in Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack) Console.WriteLine("POPUP " + pp.GetType().Name + " " + string.Join(" | ", pp.Descendants().OfType<Label>().Select(l => l.Text))); throw; }
             finally { app.Settings.Online = true; }
 
             ((MainFlyoutPage)app.App.MainPage).MenuPage.Sync.SendClicked();
@@ -106,6 +104,27 @@ namespace MdeNextApp.Tests
                 await Task.Delay(100);
             var pos = Server().QuerySingle(SavedPositions, new { menge = 7 });
             Assert.Equal(("A-100", 11L, "UM"), ((string)pos.Artikelnummer, (long)pos.LagerPlatzID, (string)pos.MdeBelegkennzeichen));
+        }
+
+        [Fact]
+        public async Task StockInquiryShowsTheArticlesStockPerBin()
+        {
+            var flyout = (MainFlyoutPage)app.App.MainPage;
+            await flyout.AuskunftBestand_ClickedAsync();
+            var vm = (AuskunftBestandViewModel)(await app.WaitFor<AuskunftBestandPage>()).BindingContext;
+            vm.Artikelnummer = vm.ArtikelnummerScanned = "A-100";
+            await vm.SubmitArtikelCommand.ExecuteAsync();
+            var details = await app.WaitFor<BelegPositiondetailsPage>();
+            details.CurrentPage = details.Children.Single(c => c.Title == "Lagerbestand");   // the stock tab, as a tap on it
+            var list = details.FindByName<ListView>("ListLagerbestand");
+            for (var i = 0; i < 50 && list.ItemsSource == null; i++) await Task.Delay(100);
+            object Get(object item, string name) => item.GetType().GetProperty(name).GetValue(item);   // the row view model is internal
+            var stock = ((IEnumerable)list.ItemsSource).Cast<object>().ToDictionary(b => (string)Get(b, "Kurzbezeichnung"), b => (decimal)Get(b, "Bestand"));
+            await details.Navigation.PopAsync();
+            await app.Top.Navigation.PopAsync();
+
+            Assert.Equal(40m, stock["HL-01"]);
+            Assert.Equal(17m, stock["HL-02"]);   // 7 loose + 8 of batch C-1 + 2 with serial numbers
         }
 
         [Fact]

@@ -276,6 +276,7 @@ namespace belnetor.Mde.Next.Views
         /// OnCurrentPageChanged is async void, so every exception must be caught here. An exception
         /// that escapes would not reach any caller.
         /// </summary>
+#if OTHER_VERSION // other version of the tab loader (its tabs ChargenBestand/Seriennummernbestand are not the ones this version's constructor adds); built: OnCurrentPageChanged in BelegPositiondetailsPage.cs
         protected override async void OnCurrentPageChanged()
         {
             try
@@ -300,6 +301,7 @@ namespace belnetor.Mde.Next.Views
             }
             finally { }
         }
+#endif
 
 #if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls ListLagerbestand_ItemTapped
         private void ListLagerbestand_ItemTapped(object sender, ItemTappedEventArgs e)

@@ -19,10 +19,11 @@ namespace belnetor.Mde.Next.Views
         /// and any exception escaping it would be unobservable. That is why all loading is wrapped
         /// in the try block below.
         /// </summary>
-#if OTHER_VERSION // other version of OnCurrentPageChanged (built: the override in BelegPositiondetailsPage.2.xaml.cs); never hooked up
         async void OnCurrentPageChanged(object sender, EventArgs args)
         {
+#if OTHER_VERSION // PrepareCurrentPage exists nowhere
             PrepareCurrentPage();
+#endif
 
             if (CurrentPage == null) return;
 
@@ -49,7 +50,6 @@ namespace belnetor.Mde.Next.Views
                 m.ShowError(ex.Message);
             }
         }
-#endif
         #endregion
     }
 }

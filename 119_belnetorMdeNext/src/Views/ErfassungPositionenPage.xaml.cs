@@ -124,7 +124,7 @@ namespace belnetor.Mde.Next.Views
 
                     // Completes the waiting caller with a user-cancel result; this runs after the
                     // pop.
-                    vm._taskCompletionSource.SetResult(new BelegErfasungResultMessage(ValidationMessageType.Information, "CanceledByUser", false));
+                    vm._taskCompletionSource.SetResult(new BelegErfasungResultMessage(ValidationMessageType.Info, "CanceledByUser", false));
 
 
                 }
