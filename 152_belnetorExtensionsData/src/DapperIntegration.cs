@@ -394,6 +394,12 @@ namespace belnetor.Extensions.Data
 
         public static void Insert<T>(this IDbConnection conn, T item, IDbTransaction trans = null)
         {
+            // A List<X> binds to this overload (T = List<X>); its items go to the list overload.
+            if (item is System.Collections.IEnumerable items)
+            {
+                Insert(conn, items.Cast<object>(), trans);
+                return;
+            }
             Execute(conn, trans, GetInsertStatement(conn.Database, item), item);
         }
 

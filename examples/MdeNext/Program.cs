@@ -128,6 +128,7 @@ foreach (var button in buttons)
 var capture = await WaitFor<ErfassungPositionenPage>();
 var vm = (PositionErfassungViewModel)capture.BindingContext;
 Console.WriteLine($"Capture page open: {vm.TitleCaption1} / {vm.TitleCaption2}");
+await Task.Delay(1500);   // the page first suggests the next position (and clears the fields)
 // The entry shows the scanned text (…Scanned) and the value the steps work on; a scan sets both.
 vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
 vm.SubmitLagerPlatzCommand.Execute(null);

@@ -49,6 +49,7 @@ namespace MdeNextApp.Tests
             var um = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == "UM");
             types.BelegartTapped(um.Belegart);
             var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);   // the page first suggests the next position (and clears the fields)
 
             vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
             vm.SubmitLagerPlatzCommand.Execute(null);
