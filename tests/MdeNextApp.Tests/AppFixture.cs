@@ -97,6 +97,25 @@ namespace MdeNextApp.Tests
             throw new TimeoutException($"{typeof(T).Name} did not open (showing {Top.GetType().Name})");
         }
 
+        /// <summary>Taps a document type on the document-type page, as a person starts its workflow.</summary>
+        public async Task OpenBelegart(string kennzeichen)
+        {
+            var types = await WaitFor<BelegartPage>();
+            var item = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == kennzeichen);
+            types.BelegartTapped(item.Belegart);
+        }
+
+        /// <summary>Waits for the app's yes/no popup and answers yes.</summary>
+        public static async Task ConfirmYes()
+        {
+            for (var i = 0; i < 100 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
+                await Task.Delay(100);
+            ((DialogBasePopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last()).YesCommand.Execute(null);
+        }
+
+        /// <summary>The server's database (SQLite file of the SQL Server stand-in).</summary>
+        public System.Data.IDbConnection Server() => new belnetor.Data.DataConnection { Server = DataDir, Database = "belnetor", ManId = 1, User = "sa" }.GetDbConnection();
+
         void CreateServerDatabase()
         {
             var root = AppContext.BaseDirectory;
@@ -111,6 +130,8 @@ namespace MdeNextApp.Tests
                 Run(conn, file, skipFailures: true);
             Run(conn, Path.Combine(root, "tests/MdeNextServer.Tests/seed.sql"));
             Run(conn, Path.Combine(root, "examples/MdeNext/seed.sql"));
+            foreach (var file in Directory.GetFiles(Path.Combine(root, "tests/MdeNextApp.Tests"), "seed-*.sql").OrderBy(f => f, StringComparer.Ordinal))
+                Run(conn, file);
         }
 
         // A T-SQL script batch by batch (GO lines); schema scripts skip a batch the stand-in cannot run, as the host does.

@@ -45,9 +45,7 @@ namespace MdeNextApp.Tests
         // One stock-movement capture as a person works the page: bin (confirmed in the list the app opens), article, quantity, save.
         async Task CaptureUM(string bin, string article, string menge)
         {
-            var types = await app.WaitFor<BelegartPage>();
-            var um = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == "UM");
-            types.BelegartTapped(um.Belegart);
+            await app.OpenBelegart("UM");
             var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
             await Task.Delay(1500);   // the page first suggests the next position (and clears the fields)
 
@@ -65,14 +63,12 @@ namespace MdeNextApp.Tests
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
             vm.SaveBelegCommand.Execute(null);
-            for (var i = 0; i < 100 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
-                await Task.Delay(100);
-            ((DialogBasePopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last()).YesCommand.Execute(null);
+            await AppFixture.ConfirmYes();
             await app.WaitFor<BelegartPage>();
             await Task.Delay(500);
         }
 
-        System.Data.IDbConnection Server() => new belnetor.Data.DataConnection { Server = app.DataDir, Database = "belnetor", ManId = 1, User = "sa" }.GetDbConnection();
+        System.Data.IDbConnection Server() => app.Server();
         const string SavedPositions = "select p.Artikelnummer, p.Menge, p.LagerPlatzID, b.MdeBelegkennzeichen, b.Bearbeiter from abaMdeBelegePositionen p "
             + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where p.MachineID = 'HEADLESS-01' and p.Menge = @menge";
 
