@@ -1,0 +1,76 @@
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Rg.Plugins.Popup.Services;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>Goods receipt and picking ("Abfertigung") as a person drives them on the started app, against the started server.</summary>
+    [Collection("app")]
+    public class AbfJobTests(AppFixture app)
+    {
+        // Bin, article and quantity on the capture page, as a person scans and types them.
+        async Task<PositionErfassungViewModel> Capture(string bin, string article, string menge)
+        {
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);   // the page first suggests the next target position
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            return vm;
+        }
+
+        async Task Save(PositionErfassungViewModel vm)
+        {
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+        }
+
+        [Fact]
+        public async Task GoodsReceiptAgainstAPurchaseProcessIsCapturedAndSaved()
+        {
+            await app.OpenBelegart("WE");
+            var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
+            vorgang.VorgangCaption = "9601";   // the process number, as scanned from the delivery note
+            await vorgang.SetCommand.ExecuteAsync();
+            Assert.Equal("K-ABF1", vorgang.Kto);
+            await vorgang.ApplyCommand.ExecuteAsync();
+
+            // the document type's server event refuses 12 pieces; 8 are taken
+            var vm = await Capture("ABF-01", "ABF-1", "12");
+            var popup = (DialogBasePopUpPage)PopupNavigation.Instance.PopupStack.Last();
+            Assert.Equal("Menge 12 zu groß für ABF-1", popup.Message);
+            await AppFixture.ConfirmYes();
+            Assert.Empty(vm.MdeBuilder.MdeBeleg.Positionen);
+            vm.Menge = "8";
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            await Save(vm);
+
+            using var server = app.Server();
+            var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'WE'");
+            Assert.Equal((9601L, "K-ABF1", "EK"), ((long)beleg.VorgangID, (string)beleg.Empfaenger, (string)beleg.ReferenzTyp));
+            var pos = server.QuerySingle("select p.Menge, p.LagerPlatzID, r.VorPosID, r.ReferenzBelPosID from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenz r "
+                + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id and p.Artikelnummer = 'ABF-1'", new { id = (long)beleg.MdeBelID });
+            Assert.Equal((8m, 9601L, 96011L, 960101L), ((decimal)pos.Menge, (long)pos.LagerPlatzID, (long)pos.VorPosID, (long)pos.ReferenzBelPosID));
+            // the captured quantity stands in the scanned-positions table until the ERP books the document
+            Assert.Equal(8m, server.QuerySingle<decimal>("select MengeBasis from abaTmpMDEGescanntePositionen where MdeBelID = @id", new { id = (long)beleg.MdeBelID }));
+        }
+    }
+}

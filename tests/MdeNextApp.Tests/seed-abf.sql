@@ -1,0 +1,37 @@
+-- Goods receipt ("Abfertigung", EK) against an ERP purchase process: supplier K-ABF1 ordered 8 x ABF-1 in
+-- process 9601 (order document 96010); receipt bin ABF-01. Document type WE captures goods receipts online
+-- against the process's open quantities (OnlineAbfBelegModus 1).
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Aktiv, Artikelgruppe, Lagerfuehrung)
+VALUES ('ABF-1', 1, 'Abf Mutter M6', 'ABF MUTTER', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, 'KLEIN', -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('ABF-1', 1, 0, NULL)
+GO
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9601, 1, 'HL', 'ABF-01', 'Wareneingang Abf', 0)
+GO
+INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, LieferOrt) VALUES (9601, 1, 'Lieferant Abf', 'Husum')
+GO
+INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, Aktiv) VALUES ('K-ABF1', 'K', 1, 'Lieferant Abf', 9601, -1)
+GO
+INSERT INTO ELBELOREKBelegarten (Kennzeichen, GGBestellt, GGBestelltWirkung) VALUES ('ABB', -1, 1)
+GO
+INSERT INTO ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, A1Name1, A1Ort) VALUES (1, 96010, 'ABB', 'Lieferant Abf', 'Husum')
+GO
+INSERT INTO ELBELOREKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 96010, 9601)
+GO
+INSERT INTO ELBELOREKVorgaenge (Mandant, VorID, Matchcode, Empfaenger, GGErfuellt) VALUES (1, 9601, 'Bestellung Abf', 'K-ABF1', 0)
+GO
+INSERT INTO ELBELOREKVorgaengePositionen (Mandant, VorID, VorPosID, GGErfuellt, PosType, Artikelnummer, AuspraegungID, GGBestellt, GGGeliefert, GGRetour)
+VALUES (1, 9601, 96011, 0, 0, 'ABF-1', 0, 8, 0, 0)
+GO
+INSERT INTO ELBELOREKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUES (1, 96010, 960101, 96011)
+GO
+UPDATE abaMdeBelegarten SET IstEKBeleg = -1, Bestandswirkung = 1, OnlineAbfBelegModus = 1, OnlineAbfBelegModusTage = 0, Referenzfeld = 'EK', MengeArt = 3, MultiBelegModus = 0
+WHERE Kennzeichen = 'WE'
+GO
+-- Server event of WE on the quantity step: more than the 10 pieces a delivery may hold is refused.
+CREATE PROCEDURE abaspAbfMengePruefen @Artikelnummer varchar(255), @Input varchar(50)
+AS
+SELECT 2 AS Type, 'Menge ' + @Input + ' zu groß für ' + @Artikelnummer AS Message WHERE CAST(@Input AS decimal(18,3)) > 10
+GO
+INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'WE', 2, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
+GO
