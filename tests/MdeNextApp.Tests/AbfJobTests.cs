@@ -5,6 +5,7 @@ using belnetor.Mde.Next.ViewModels;
 using belnetor.Mde.Next.Views;
 using Dapper;
 using Rg.Plugins.Popup.Services;
+using Xamarin.CommunityToolkit.Extensions;
 using Xunit;
 
 namespace MdeNextApp.Tests
@@ -71,6 +72,32 @@ namespace MdeNextApp.Tests
             Assert.Equal((8m, 9601L, 96011L, 960101L), ((decimal)pos.Menge, (long)pos.LagerPlatzID, (long)pos.VorPosID, (long)pos.ReferenzBelPosID));
             // the captured quantity stands in the scanned-positions table until the ERP books the document
             Assert.Equal(8m, server.QuerySingle<decimal>("select MengeBasis from abaTmpMDEGescanntePositionen where MdeBelID = @id", new { id = (long)beleg.MdeBelID }));
+        }
+    
+        [Fact]
+        public async Task PickingOfASalesProcessTakesTheOpenQuantityFromTheBin()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AVK" });   // as a favourite tap: the handler loads the type by its Kennzeichen
+            var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
+            vorgang.VorgangCaption = "9602";
+            await vorgang.SetCommand.ExecuteAsync();
+            await vorgang.ApplyCommand.ExecuteAsync();
+            // more than the bin holds is refused (the document type checks the stock); the open 3 are taken
+            var vm = await Capture("ABF-01", "ABF-1", "25");
+            Assert.Equal("Fehler: Menge ist größer als Lagerbestand", VisualElementExtension.Messages.Last().Text);
+            Assert.Empty(vm.MdeBuilder.MdeBeleg.Positionen);
+            vm.Menge = "3";
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            await Save(vm);
+
+            using var server = app.Server();
+            var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'AVK'");
+            Assert.Equal((9602L, "D-ABF1", "VK"), ((long)beleg.VorgangID, (string)beleg.Empfaenger, (string)beleg.ReferenzTyp));
+            var pos = server.QuerySingle("select p.Menge, p.LagerPlatzID, r.ReferenzBelPosID from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenz r "
+                + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id", new { id = (long)beleg.MdeBelID });
+            Assert.Equal((3m, 9601L, 960201L), ((decimal)pos.Menge, (long)pos.LagerPlatzID, (long)pos.ReferenzBelPosID));
         }
     }
 }

@@ -35,3 +35,27 @@ SELECT 2 AS Type, 'Menge ' + @Input + ' zu groß für ' + @Artikelnummer AS Mess
 GO
 INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'WE', 2, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
 GO
+-- Picking ("Kommissionierung", VK) of sales process 9602: customer D-ABF1 ordered 3 x ABF-1 (order 96020), picked
+-- from bin ABF-01 (20 in stock; more than the stock is refused). Document type AVK is not on mde1's list; it is opened as a favourite tap opens it.
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9601, 9601, 'ABF-1', 0, NULL, 20)
+GO
+INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, LieferOrt) VALUES (9602, 1, 'Kunde Abf', 'Flensburg')
+GO
+INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, Aktiv) VALUES ('D-ABF1', 'D', 1, 'Kunde Abf', 9602, -1)
+GO
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, GGBestellt, GGBestelltWirkung) VALUES ('AAB', -1, 1)
+GO
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1, A1Ort) VALUES (1, 96020, 'AAB', 'Kunde Abf', 'Flensburg')
+GO
+INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 96020, 9602)
+GO
+INSERT INTO ELBELORVKVorgaenge (Mandant, VorID, Matchcode, Empfaenger, GGErfuellt) VALUES (1, 9602, 'Auftrag Abf', 'D-ABF1', 0)
+GO
+INSERT INTO ELBELORVKVorgaengePositionen (Mandant, VorID, VorPosID, GGErfuellt, PosType, Artikelnummer, AuspraegungID, GGBestellt, GGGeliefert, GGRetour)
+VALUES (1, 9602, 96021, 0, 0, 'ABF-1', 0, 3, 0, 0)
+GO
+INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUES (1, 96020, 960201, 96021)
+GO
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, OnlineAbfBelegModus, OnlineAbfBelegModusTage, Referenzfeld, IstKommissionierung, IstLagerbestandPruefen)
+VALUES ('AVK', 'Kommissionierung', -1, -1, -1, -1, 1, 3, 0, 1, 0, 'VK', -1, 2)
+GO
