@@ -36,7 +36,8 @@ GO
 INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'WE', 2, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
 GO
 -- Picking ("Kommissionierung", VK) of sales process 9602: customer D-ABF1 ordered 3 x ABF-1 (order 96020), picked
--- from bin ABF-01 (20 in stock; more than the stock is refused). Document type AVK is not on mde1's list; it is opened as a favourite tap opens it.
+-- from bin ABF-01 (20 in stock; more than the stock is refused). Document type AVK stands in no tile group (not on mde1's
+-- list); it is opened as a favourite tap opens it.
 INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9601, 9601, 'ABF-1', 0, NULL, 20)
 GO
 INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, LieferOrt) VALUES (9602, 1, 'Kunde Abf', 'Flensburg')
@@ -57,5 +58,5 @@ GO
 INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUES (1, 96020, 960201, 96021)
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, OnlineAbfBelegModus, OnlineAbfBelegModusTage, Referenzfeld, IstKommissionierung, IstLagerbestandPruefen)
-VALUES ('AVK', 'Kommissionierung', -1, -1, -1, -1, 1, 3, 0, 1, 0, 'VK', -1, 2)
+VALUES ('AVK', 'Kommissionierung', -1, -1, -1, -1, NULL, 3, 0, 1, 0, 'VK', -1, 2)
 GO
