@@ -118,10 +118,7 @@ namespace belnetor.Mde.Next.ViewModels
                 var ret = await MdeBuilder.ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArtikel, this.VENummer, MdeBelegPosition);
 
                 RefreshBezeichnungByRequest(ret);
-                // For an empty inventory location the serial-number step is marked instead of
-                // opening the position input.
-                if (!this.LeerInventurLagerplatzVisible)
-                    await HandleArtikelInput();
+                await HandleArtikelInput();
             });
 
             SubmitAutoArtikelCommand = new AsyncCommand(async () =>

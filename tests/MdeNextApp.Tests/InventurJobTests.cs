@@ -1,0 +1,149 @@
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>Inventory count (APP-08) and special documents (APP-10) on the started app against the started server (seed-inv.sql).</summary>
+    [Collection("app")]
+    public class InventurJobTests(AppFixture app)
+    {
+        // Opens a document type from the favourites, as a person taps it there.
+        async Task Open(string kennzeichen)
+        {
+            await ((MainFlyoutPage)app.App.MainPage).Favourites_ClickedAsync();
+            await app.OpenBelegart(kennzeichen);
+        }
+
+        // Back from the favourites to the document-type page.
+        async Task Leave()
+        {
+            var favourites = await app.WaitFor<BelegartPage>();
+            await favourites.Navigation.PopAsync();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        // A tap on the row of a list page (once the list has loaded).
+        async Task Tap<T>(System.Func<T, bool> row)
+        {
+            var list = (SelectItemBaseViewModel<T>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            for (var i = 0; i < 50 && !list.ListSource.Any(row); i++) await Task.Delay(100);
+            list.SubmitItem(list.ListSource.Single(row));
+        }
+
+        // The inventory type: count list 9401 tapped in the list of open count lists, then the capture page.
+        async Task<PositionErfassungViewModel> OpenCountList()
+        {
+            await Open("INV");
+            await Tap<MdeBelegListItem>(l => l.ReferenzBelID == 9401);
+            return await Capture();
+        }
+
+        async Task<PositionErfassungViewModel> Capture()
+        {
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);   // the page first suggests the next position
+            return vm;
+        }
+
+        // The bin from the list the bin button opens (for the inventory type: the bins of the count list).
+        async Task<string[]> SelectBin(PositionErfassungViewModel vm, string bin)
+        {
+            vm.SelectLagerPlatzCommand.Execute(null);
+            var list = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            for (var i = 0; i < 50 && !list.ListSource.Any(); i++) await Task.Delay(100);
+            var offered = list.ListSource.Select(b => b.Kurzbezeichnung).OrderBy(b => b).ToArray();
+            await Tap<LagerplaetzeItem>(b => b.Kurzbezeichnung == bin);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            return offered;
+        }
+
+        // A scanned bin, confirmed in the list the app opens.
+        async Task ScanBin(PositionErfassungViewModel vm, string bin)
+        {
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+        }
+
+        async Task ArticleAndQuantity(PositionErfassungViewModel vm, string article, string menge)
+        {
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+        }
+
+        async Task Save(PositionErfassungViewModel vm)
+        {
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await Task.Delay(1000);
+        }
+
+        const string Saved = "select b.Empfaenger, b.Referenznummer, p.Artikelnummer, p.Menge, p.LagerPlatzID, p.PosType from abaMdeBelegePositionen p "
+            + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = @kz and p.LagerPlatzID = @bin";
+
+        [Fact]
+        public async Task CountListIsCountedBinByBinAndSavedOnTheServer()
+        {
+            var vm = await OpenCountList();
+            var offered = await SelectBin(vm, "INV-01");
+            await ArticleAndQuantity(vm, "INV-1", "18");
+            await Save(vm);
+            await Leave();
+
+            Assert.Equal(new[] { "INV-01", "INV-03" }, offered);
+            using var server = app.Server();
+            var pos = server.QuerySingle(Saved, new { kz = "INV", bin = 9401 });
+            Assert.Equal(("9401", "Inventur INV", "INV-1", 18m), ((string)pos.Empfaenger, (string)pos.Referenznummer, (string)pos.Artikelnummer, (decimal)pos.Menge));
+        }
+
+        [Fact]
+        public async Task ABinOutsideTheCountListIsRefusedAndAnEmptyBinIsCountedAsEmpty()
+        {
+            var vm = await OpenCountList();
+            await ScanBin(vm, "INV-02");
+            Assert.Null(vm.MdeBelegPosition.Lagerplatz);
+            Assert.Equal("", vm.Kurzbezeichnung);
+            lock (Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages)   // the error the person sees
+                Assert.Contains(Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages, m => m.Text.Contains("INV-02, Inventur INV"));
+
+            await SelectBin(vm, "INV-03");
+            vm.LeerInventurLagerplatzCommand.Execute(null);   // "bin is empty"
+            await Task.Delay(1000);
+            await Save(vm);
+            await Leave();
+
+            using var server = app.Server();
+            var pos = server.QuerySingle(Saved, new { kz = "INV", bin = 9403 });
+            Assert.Equal((short)MdePositionsType.InventurLeerLagerplatz, (short)pos.PosType);
+        }
+
+        [Fact]
+        public async Task SpecialDocumentCapturesAPositionAndSavesItOnTheServer()
+        {
+            await Open("INVS");
+            var vm = await Capture();
+            await ScanBin(vm, "INV-02");
+            await ArticleAndQuantity(vm, "INV-1", "4");
+            await Save(vm);
+            await Leave();
+
+            using var server = app.Server();
+            var pos = server.QuerySingle(Saved, new { kz = "INVS", bin = 9402 });
+            Assert.Equal(("INV-1", 4m), ((string)pos.Artikelnummer, (decimal)pos.Menge));
+        }
+    }
+}

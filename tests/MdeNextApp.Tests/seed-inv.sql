@@ -1,0 +1,42 @@
+-- Inventory count (APP-08) and special documents (APP-10), tests InventurJobTests: article INV-1 (stock-kept),
+-- bins INV-01 and INV-03 (on count list 9401) and INV-02 (not on it) in stock location HL, count list 9401 "Inventur INV",
+-- document types INV (inventory, count lists from view abavwInvZaehllisten) and INVS (special document).
+-- Both types sit in an inactive tile group and are favourites of mde1: reached through the favourites menu.
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, DezimalstellenLager, Chargenpflicht, Nachweispflicht, Aktiv, Lagerfuehrung, Artikelgruppe)
+VALUES ('INV-1', 1, 'Zählartikel', 'ZAEHLARTIKEL', 'Stk', 'Stk', 'Stk', 0, 0, 0, 0, -1, -1, 'KLEIN')
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('INV-1', 1, 0, '4000000094011')
+GO
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9401, 1, 'HL', 'INV-01', 'Inventur 01', 0)
+GO
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9402, 1, 'HL', 'INV-02', 'Inventur 02', 0)
+GO
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9403, 1, 'HL', 'INV-03', 'Inventur 03', 0)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9401, 9401, 'INV-1', 0, NULL, 20)
+GO
+-- Count list 9401 with bins INV-01 and INV-03.
+INSERT INTO KHKIVBelege (Zaehlliste, Jahr, Mandant, Zaehldatum, IstVerbucht, ZaehllisteID) VALUES ('Inventur INV', 2026, 1, '2026-12-31', 0, 9401)
+GO
+INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehlliste) VALUES (1, 9401, 2026, 9401, 'Inventur INV')
+GO
+INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehlliste) VALUES (1, 9401, 2026, 9403, 'Inventur INV')
+GO
+-- Data source of the count lists (abaMdeBelegarten.SollbelegView of INV): open count lists.
+CREATE VIEW abavwInvZaehllisten AS
+SELECT b.Mandant, b.ZaehllisteID AS ReferenzBelID, 0 AS ReferenzVorID, b.Zaehlliste AS Feld1, NULL AS Standort,
+       (SELECT COUNT(*) FROM abaMdeIVLagerplaetze ml WHERE ml.Mandant = b.Mandant AND ml.ZaehllisteID = b.ZaehllisteID) AS Feld2
+FROM KHKIVBelege b WHERE b.IstVerbucht = 0
+GO
+INSERT INTO abaMdeBelegartenAnzeigeGruppen (ID, Mandant, Matchcode, FarbeIdHex, SymbolTyp, AnzeigeIndex, Aktiv) VALUES (94, 1, 'Inventur', '#0000AA', 0, 8, 0)
+GO
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstInventur, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, SollbelegView)
+VALUES ('INV', 'Inventur', -1, -1, 1, 0, -1, 94, 3, 0, 'abavwInvZaehllisten')
+GO
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstSonderBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus)
+VALUES ('INVS', 'Sonderbeleg', -1, 1, 0, -1, 94, 3, 0)
+GO
+INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'INV', 'mde1', 0, 81)
+GO
+INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'INVS', 'mde1', 0, 82)
+GO
