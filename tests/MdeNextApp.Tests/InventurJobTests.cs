@@ -12,21 +12,6 @@ namespace MdeNextApp.Tests
     [Collection("app")]
     public class InventurJobTests(AppFixture app)
     {
-        // Opens a document type from the favourites, as a person taps it there.
-        async Task Open(string kennzeichen)
-        {
-            await ((MainFlyoutPage)app.App.MainPage).Favourites_ClickedAsync();
-            await app.OpenBelegart(kennzeichen);
-        }
-
-        // Back from the favourites to the document-type page.
-        async Task Leave()
-        {
-            var favourites = await app.WaitFor<BelegartPage>();
-            await favourites.Navigation.PopAsync();
-            await app.WaitFor<BelegartPage>();
-        }
-
         // A tap on the row of a list page (once the list has loaded).
         async Task Tap<T>(System.Func<T, bool> row)
         {
@@ -38,7 +23,7 @@ namespace MdeNextApp.Tests
         // The inventory type: count list 9401 tapped in the list of open count lists, then the capture page.
         async Task<PositionErfassungViewModel> OpenCountList()
         {
-            await Open("INV");
+            await app.OpenBelegart("INV");
             await Tap<MdeBelegListItem>(l => l.ReferenzBelID == 9401);
             return await Capture();
         }
@@ -85,11 +70,13 @@ namespace MdeNextApp.Tests
             await Task.Delay(1000);
         }
 
+        // Save: the capture page and the document-type page close, the document-type page opens again.
         async Task Save(PositionErfassungViewModel vm)
         {
             vm.SaveBelegCommand.Execute(null);
             await AppFixture.ConfirmYes();
-            await Task.Delay(1000);
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
         }
 
         const string Saved = "select b.Empfaenger, b.Referenznummer, p.Artikelnummer, p.Menge, p.LagerPlatzID, p.PosType from abaMdeBelegePositionen p "
@@ -102,7 +89,6 @@ namespace MdeNextApp.Tests
             var offered = await SelectBin(vm, "INV-01");
             await ArticleAndQuantity(vm, "INV-1", "18");
             await Save(vm);
-            await Leave();
 
             Assert.Equal(new[] { "INV-01", "INV-03" }, offered);
             using var server = app.Server();
@@ -124,7 +110,6 @@ namespace MdeNextApp.Tests
             vm.LeerInventurLagerplatzCommand.Execute(null);   // "bin is empty"
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
 
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "INV", bin = 9403 });
@@ -134,12 +119,11 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task SpecialDocumentCapturesAPositionAndSavesItOnTheServer()
         {
-            await Open("INVS");
+            await app.OpenBelegart("INVS");
             var vm = await Capture();
             await ScanBin(vm, "INV-02");
             await ArticleAndQuantity(vm, "INV-1", "4");
             await Save(vm);
-            await Leave();
 
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "INVS", bin = 9402 });

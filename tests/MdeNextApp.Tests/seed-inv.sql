@@ -1,7 +1,7 @@
 -- Inventory count (APP-08) and special documents (APP-10), tests InventurJobTests: article INV-1 (stock-kept),
 -- bins INV-01 and INV-03 (on count list 9401) and INV-02 (not on it) in stock location HL, count list 9401 "Inventur INV",
 -- document types INV (inventory, count lists from view abavwInvZaehllisten) and INVS (special document).
--- Both types sit in an inactive tile group and are favourites of mde1: reached through the favourites menu.
+-- Both types sit in tile group 1 (Lager) of mde1 at AP1, beside UM and WE.
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, DezimalstellenLager, Chargenpflicht, Nachweispflicht, Aktiv, Lagerfuehrung, Artikelgruppe)
 VALUES ('INV-1', 1, 'Zählartikel', 'ZAEHLARTIKEL', 'Stk', 'Stk', 'Stk', 0, 0, 0, 0, -1, -1, 'KLEIN')
 GO
@@ -28,15 +28,13 @@ SELECT b.Mandant, b.ZaehllisteID AS ReferenzBelID, 0 AS ReferenzVorID, b.Zaehlli
        (SELECT COUNT(*) FROM abaMdeIVLagerplaetze ml WHERE ml.Mandant = b.Mandant AND ml.ZaehllisteID = b.ZaehllisteID) AS Feld2
 FROM KHKIVBelege b WHERE b.IstVerbucht = 0
 GO
-INSERT INTO abaMdeBelegartenAnzeigeGruppen (ID, Mandant, Matchcode, FarbeIdHex, SymbolTyp, AnzeigeIndex, Aktiv) VALUES (94, 1, 'Inventur', '#0000AA', 0, 8, 0)
-GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstInventur, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, SollbelegView)
-VALUES ('INV', 'Inventur', -1, -1, 1, 0, -1, 94, 3, 0, 'abavwInvZaehllisten')
+VALUES ('INV', 'Inventur', -1, -1, 1, 0, -1, 1, 3, 0, 'abavwInvZaehllisten')
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstSonderBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus)
-VALUES ('INVS', 'Sonderbeleg', -1, 1, 0, -1, 94, 3, 0)
+VALUES ('INVS', 'Sonderbeleg', -1, 1, 0, -1, 1, 3, 0)
 GO
-INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'INV', 'mde1', 0, 81)
+INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, Aktiv) VALUES (1, 'INV', 'mde1', 'AP1', -1)
 GO
-INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'INVS', 'mde1', 0, 82)
+INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, Aktiv) VALUES (1, 'INVS', 'mde1', 'AP1', -1)
 GO
