@@ -1,0 +1,113 @@
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>Production feedback (APP-09) on the started app against the started server: order 9201 of seed-pps.sql.</summary>
+    [Collection("app")]
+    public class PpsJobTests(AppFixture app)
+    {
+        // Opens a production document type from the favourites, as a person taps it there.
+        async Task<FaViewModel> OpenPps(string kennzeichen)
+        {
+            await ((MainFlyoutPage)app.App.MainPage).Favourites_ClickedAsync();
+            await app.OpenBelegart(kennzeichen);
+            return (FaViewModel)(await app.WaitFor<FaSelectPage>()).BindingContext;
+        }
+
+        // Back from the favourites to the document-type page.
+        async Task Leave()
+        {
+            var favourites = await app.WaitFor<BelegartPage>();
+            await favourites.Navigation.PopAsync();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        async Task<PositionErfassungViewModel> Capture()
+        {
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);   // the page first suggests the next position
+            return vm;
+        }
+
+        async Task EnterBin(PositionErfassungViewModel vm, string bin)
+        {
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+        }
+
+        async Task Save(PositionErfassungViewModel vm)
+        {
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await Task.Delay(1000);
+        }
+
+        const string Saved = "select b.FaBelID, b.MdeBelegkennzeichen, p.Artikelnummer, p.Menge, p.LagerPlatzID from abaMdeBelegePositionen p "
+            + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = @kz";
+
+        [Fact]
+        public async Task OutputIsReportedAgainstTheProductionOrderAndSavedOnTheServer()
+        {
+            var fa = await OpenPps("PPSF");
+            fa.SelectFaBelegCommand.Execute(null);   // the order list (search icon), narrowed to the typed number
+            var list = (SelectItemBaseViewModel<FaBelegItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            list.Filter = "9201";
+            list.SubmitCommand.Execute(null);
+            await app.WaitFor<FaSelectPage>();
+            await Task.Delay(500);
+            Assert.Equal("15 Stk", fa.MengeToProduceRest);
+            await fa.ApplyFaBelegCommand.ExecuteAsync();
+
+            var vm = await Capture();
+            await EnterBin(vm, "PPS-01");
+            vm.VENummer = vm.VENummerScanned = "PPS-F1";
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = "4";
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            await Save(vm);
+            await Leave();
+
+            using var server = app.Server();
+            var pos = server.QuerySingle(Saved, new { kz = "PPSF" });
+            Assert.Equal((9201L, "PPS-F1", 4m, 9101L), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge, (long)pos.LagerPlatzID));
+        }
+        [Fact]
+        public async Task MaterialIssueSuggestsTheOpenQuantityOfTheOrderPosition()
+        {
+            var fa = await OpenPps("PPSM");
+            fa.FaBelId = "9201";
+            await fa.SetFaBelegCommand.ExecuteAsync();
+            await fa.ApplyFaBelegCommand.ExecuteAsync();
+
+            var vm = await Capture();
+            await EnterBin(vm, "PPS-01");
+            vm.VENummer = vm.VENummerScanned = "PPS-M1";
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1500);
+            var suggested = vm.Menge;   // 40 to issue, 8 issued of which 2 reported as waste: 34 open
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            await Save(vm);
+            await Leave();
+
+            Assert.Equal("34", suggested);
+            using var server = app.Server();
+            var pos = server.QuerySingle(Saved, new { kz = "PPSM" });
+            Assert.Equal((9201L, "PPS-M1", 34m), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge));
+        }
+    }
+}
