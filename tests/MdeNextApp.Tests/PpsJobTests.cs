@@ -4,6 +4,7 @@ using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.ViewModels;
 using belnetor.Mde.Next.Views;
 using Dapper;
+using Xamarin.Forms;
 using Xunit;
 
 namespace MdeNextApp.Tests
@@ -108,6 +109,45 @@ namespace MdeNextApp.Tests
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "PPSM" });
             Assert.Equal((9201L, "PPS-M1", 34m), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge));
+        }
+            [Fact]
+        public async Task OnlineProductionStartIsRecordedWithItsTargetBin()
+        {
+            var fa = await OpenPps("PPSO");
+            fa.FaBelId = "9201";
+            await fa.ApplyFaBelegCommand.ExecuteAsync();
+
+            var vm = await Capture();
+            await EnterBin(vm, "PPS-01");
+            vm.VENummer = vm.VENummerScanned = "PPS-M1";
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = "2";
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1500);
+            var start = (await app.WaitFor<ErfassungPositionenPage>()).FindByName<Button>("OnlineProduktionStartButton");
+            var shownForMaterial = start.IsVisible;
+            vm.VENummer = vm.VENummerScanned = "PPS-F1";   // the production article offers the start
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1500);
+            Assert.True(start.IsVisible && !shownForMaterial);
+            start.Command.Execute(null);
+            for (var i = 0; i < 2; i++)   // target bin of the article, then of the last position
+            {
+                var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+                await Task.Delay(300);
+                bins.Filter = "PPS-01";
+                bins.SubmitCommand.Execute(null);
+                await app.WaitFor<ErfassungPositionenPage>();
+            }
+            await Task.Delay(1000);
+            await Save(vm);
+            await Leave();
+
+            using var server = app.Server();
+            var rows = server.Query("select p.PosType, p.Artikelnummer, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID "
+                + "and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = 'PPSO' and b.FaBelID = 9201 order by p.MdeBelPosID").Select(r => $"{r.PosType} {r.Artikelnummer} {r.LagerPlatzID}");
+            Assert.Equal(new[] { "1 PPS-M1 9101", "3001  9101" }, rows);
         }
     }
 }

@@ -32,6 +32,14 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, MengenVorschlagModus)
 VALUES ('PPSM', 'Materialentnahme', -1, -1, -1, 0, -1, 96, 3, 0, 2)
 GO
+-- online production: output of a production article started by hand (mode 7), no target document
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, OnlineProduktionModus)
+VALUES ('PPSO', 'Online-Produktion', -1, -1, 1, 0, -1, 96, 3, 0, 7)
+GO
+UPDATE ELBELORArtikel SET IstFertigungsartikel = -1 WHERE Mandant = 1 AND Artikelnummer = 'PPS-F1'
+GO
+INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'PPSO', 'mde1', 0, 93)
+GO
 INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'PPSF', 'mde1', 0, 91)
 GO
 INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'PPSM', 'mde1', 0, 92)
