@@ -1,6 +1,8 @@
 using System.Linq;
 using System.Threading.Tasks;
+using belnetor.Mde.Next.Builders;
 using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.Validators;
 using belnetor.Mde.Next.ViewModels;
 using belnetor.Mde.Next.Views;
 using Dapper;
@@ -148,6 +150,37 @@ namespace MdeNextApp.Tests
             var rows = server.Query("select p.PosType, p.Artikelnummer, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID "
                 + "and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = 'PPSO' and b.FaBelID = 9201 order by p.MdeBelPosID").Select(r => $"{r.PosType} {r.Artikelnummer} {r.LagerPlatzID}");
             Assert.Equal(new[] { "1 PPS-M1 9101", "3001  9101" }, rows);
+        }
+            [Fact]
+        public async Task AnOrderNotYetReleasedIsRefused()
+        {
+            var fa = await OpenPps("PPSF");
+            fa.FaBelId = "9202";
+            await fa.ApplyFaBelegCommand.ExecuteAsync();
+            await Task.Delay(500);
+
+            var page = Assert.IsType<FaSelectPage>(app.Top);   // still choosing: the order is not taken
+            Assert.Equal(9202, fa.FaBelegItem.BelId);
+            page.SendBackButtonPressed();
+            await Task.Delay(500);
+            await Leave();
+        }
+
+        [Fact]
+        public async Task OutputAboveTheOrdersOpenQuantityIsWarnedOrRefusedAsTheDocumentTypeSays()
+        {
+            var builder = new MdeBelegBuilderBase(app.Top.Navigation, new MdeBelegartenItem { Kennzeichen = "T" })
+            {
+                FaBeleg = new FaBelegItem { Fertigungmenge = 20, Istmenge = 5 }
+            };
+            var validator = new PpsMengeGreaterThanRestFaValidator();
+
+            Assert.Equal(ValidationMessageType.None, (await validator.ValidateAsync(builder, 16m)).Type);
+            builder.MdeBelegart.Eigenschaften[10003] = "1";
+            Assert.Equal(ValidationMessageType.Warning, (await validator.ValidateAsync(builder, 16m)).Type);
+            builder.MdeBelegart.Eigenschaften[10003] = "2";
+            Assert.Equal(ValidationMessageType.Error, (await validator.ValidateAsync(builder, 16m)).Type);
+            Assert.Equal(ValidationMessageType.None, (await validator.ValidateAsync(builder, 15m)).Type);
         }
     }
 }

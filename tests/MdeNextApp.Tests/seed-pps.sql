@@ -44,3 +44,7 @@ INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, 
 GO
 INSERT INTO abaMdeBelegartenUserFavoriten (Mandant, Kennzeichen, UserName, Typ, SortierIndex) VALUES (1, 'PPSM', 'mde1', 0, 92)
 GO
+-- order 9202 is planned but not released (eingelastet) yet
+INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, Belegjahr, Belegnummer, Artikelnummer, AuspraegungID, Matchcode, Fertigungmenge, Istmenge, PlatzID, IstEingelastet, IstBeendet)
+VALUES (9202, 1, 2026, 9202, 'PPS-F1', 0, 'FA Rahmen geplant', 10, 0, 9101, 0, 0)
+GO
