@@ -5,7 +5,8 @@ namespace belnetor.Mde.Next
 
     public enum ZeitErfassungMode { Start, Ruesten, Ende }
 
-    public enum PpsZeitSelectFaMode { Stammdaten, Erfasst, Mengenkorrektur, Ende }
+    // the batch builder opens the order choice as Mengenkorrektur (nothing recorded yet: the master list) or Ende (the recorded orders)
+    public enum PpsZeitSelectFaMode { Stammdaten, Erfasst, Mengenkorrektur = Stammdaten, Ende = Erfasst }
 
     public enum SeriennummernMode { Scannen, Suchen, Bestand, Erfasst }
 

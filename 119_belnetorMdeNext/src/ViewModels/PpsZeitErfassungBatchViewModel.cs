@@ -257,7 +257,7 @@ namespace belnetor.Mde.Next.ViewModels
                 {
                     // Input from the scale is returned as a string; empty input leaves all values
                     // as they were.
-                    string mengeString = await GetWaageInput(Menge.ToString(), 0);
+                    string mengeString = await GetWaageInput(MengeShown, 0);
                     if (string.IsNullOrWhiteSpace(mengeString)) return;
                     // Can throw WaageCommandParserException, which is caught below and shown as an
                     // error.
@@ -267,6 +267,7 @@ namespace belnetor.Mde.Next.ViewModels
                     // without a message.
                     if (!decimal.TryParse(mengeString, NumberStyles.Number, CultureInfo.CurrentCulture, out decimal menge)) return;
                     decimal? valMenge = menge;
+                    Menge = valMenge;
                     MdeRueckmeldung.Menge = valMenge;
                     if (!(await Validator.Validate(MdeRueckmeldung))) 
                     { 
@@ -295,7 +296,7 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 try
                 {
-                    string mengeString = await GetWaageInput(MengeGut.ToString(), 0);
+                    string mengeString = await GetWaageInput(MengeGutShown, 0);
                     if (string.IsNullOrWhiteSpace(mengeString)) return;
                     await ScannerInputService.Parse(ScanField.Menge, mengeString, _mdeBelegart);
                     mengeString = await FormatMengeCurrentCulture(mengeString);

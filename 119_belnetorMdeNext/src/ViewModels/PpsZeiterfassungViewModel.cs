@@ -614,9 +614,9 @@ namespace belnetor.Mde.Next.ViewModels
 
         /// <summary>
         /// Copies the screen state into the record. An end booking writes quantities and end time
-        /// and closes an open pause at the end time. Setup or pause bookings clear the quantities
-        /// and then move step by step: pause start, pause end, and after that an end with the
-        /// multiple-pause flag.
+        /// and closes an open pause at the end time. Start, setup or pause bookings clear the quantities;
+        /// on a running record a pause booking then moves step by step: pause start, pause end, and
+        /// after that an end with the multiple-pause flag.
         /// </summary>
         public void ToRueckmeldung(ZeitErfassungMode zeitErfassungMode)
         {
@@ -643,7 +643,11 @@ namespace belnetor.Mde.Next.ViewModels
                 MdeRueckMeldung.Menge = default(decimal?);
                 MdeRueckMeldung.MengeGut = default(decimal?);
 
-                if (MdeRueckMeldung.PauseStart == null)
+                if (MdeRueckMeldung.New)
+                {
+                    // a new record starts running: the pause steps below belong to a running one
+                }
+                else if (MdeRueckMeldung.PauseStart == null)
                 {
                     MdeRueckMeldung.PauseStart = DateTime.Today + End;
                 }
