@@ -63,59 +63,98 @@ namespace MdeNextApp.Tests
             Assert.True(rm.DatumZeitEnde != null && rm.PauseEnde == rm.DatumZeitEnde);   // the open pause ends with the time
         }
 
-        const string BatchRows = "select * from abaMdeRueckMeldungen where MdeBelegkennzeichen = 'ZTB' order by ReferenzBelID";
+        static string BatchRows(string kz) => $"select * from abaMdeRueckMeldungen where MdeBelegkennzeichen = '{kz}' order by ReferenzBelID";
 
-        [Fact]
-        public async Task BatchTimeRecordingStartsOneTimeOnSeveralOrdersAndEndsThemTogether()
+        // The batch list after the employee's staff number, then the operation ZT-AG picked from it: the start page.
+        async Task<PpsZeitErfassungBatchViewModel> OpenBatchStart(string kz)
         {
-            await app.OpenBelegart("ZTB");
+            await app.OpenBelegart(kz);
             await LoginMitarbeiter("4711");
             var list = (PpsZeitErfassungBatchListViewModel)(await app.WaitFor<PpsZeiterfassungBatchListPage>()).BindingContext;
             Assert.Equal(ZeitRuckmeldungBatchMode.New, list.Mode);
             list.ItemSelected = list.ListSource.Single(i => i.BatchRueckmeldung.Arbeitsgang == "ZT-AG");
             await list.SelectCommand.ExecuteAsync();
+            return (PpsZeitErfassungBatchViewModel)(await app.WaitFor<PpsZeiterfassungBatchStartPage>()).BindingContext;
+        }
 
-            // mode 3: the orders are chosen when the time starts
-            var start = (PpsZeitErfassungBatchViewModel)(await app.WaitFor<PpsZeiterfassungBatchStartPage>()).BindingContext;
-            var starting = start.StartCommand.ExecuteAsync();
+        // Orders ticked in the order choice the app opened, then confirmed.
+        async Task ChooseOrders(params int[] belIds)
+        {
             var fas = (PpsZeitBatchSelectFaViewModel)(await app.WaitFor<PpsZeiterfassungBatchSelectFaPage>()).BindingContext;
-            foreach (var belId in new[] { 7101, 7102 })
+            foreach (var belId in belIds)
             {
                 fas.SelectedObject = fas.ListSource.Single(f => f.FaBelId == belId);
                 fas.ItemSelectedCommand.Execute(null);
                 for (var i = 0; i < 50 && !fas.SelectedObject.Selected; i++) await Task.Delay(100);
             }
             fas.SubmitCommand.Execute(null);
-            await starting;
+        }
 
+        // After a save the app lists the employee's batches again, the started one to end: picked, its end page.
+        async Task<PpsZeitErfassungBatchViewModel> OpenBatchEnd()
+        {
+            PpsZeitErfassungBatchListViewModel list = null;
+            for (var i = 0; i < 50 && list == null; i++) { await Task.Delay(100); list = app.Top.BindingContext as PpsZeitErfassungBatchListViewModel; }
+            Assert.Equal(ZeitRuckmeldungBatchMode.End, list.Mode);
+            list.ItemSelected = list.ListSource.Single();
+            await list.SelectCommand.ExecuteAsync();
+            return (PpsZeitErfassungBatchViewModel)(await app.WaitFor<PpsZeiterfassungBatchEndPage>()).BindingContext;
+        }
+
+        // Ends the open batch with the typed quantity, then leaves the list the app shows again.
+        async Task EndBatch(PpsZeitErfassungBatchViewModel end, string menge, System.Func<Task> chooseOrders = null)
+        {
+            end.MengeShown = menge;   // typed into the quantity field and confirmed
+            await end.SubmitMengeCommand.ExecuteAsync();
+            var stopping = end.StopCommand.ExecuteAsync();
+            if (chooseOrders != null) await chooseOrders();
+            await stopping;
+            for (var i = 0; i < 50 && !(app.Top.BindingContext is PpsZeitErfassungBatchListViewModel l && l.Mode == ZeitRuckmeldungBatchMode.New); i++) await Task.Delay(100);
+            await app.Top.Navigation.PopAsync();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        [Fact]
+        public async Task BatchTimeRecordingStartsOneTimeOnSeveralOrdersAndEndsThemTogether()
+        {
+            // mode 3: the orders are chosen when the time starts
+            var start = await OpenBatchStart("ZTB");
+            var starting = start.StartCommand.ExecuteAsync();
+            await ChooseOrders(7101, 7102);
+            await starting;
             using (var server = app.Server())
             {
-                var rows = server.Query(BatchRows).ToList();
+                var rows = server.Query(BatchRows("ZTB")).ToList();
                 Assert.Equal(new[] { 7101L, 7102L }, rows.Select(r => (long)r.ReferenzBelID));
                 Assert.Single(rows.Select(r => (string)r.BatchId).Distinct());
                 Assert.All(rows, r => Assert.Equal(("ZT-AG", "4711", null), ((string)r.Arbeitsplatznummer, (string)r.Mitarbeiternummer, (object)r.DatumZeitEnde)));
             }
 
-            // back on the list, which now offers the started batch to end
-            PpsZeitErfassungBatchListViewModel again = null;
-            for (var i = 0; i < 50 && (again == null || again == list); i++) { await Task.Delay(100); again = app.Top.BindingContext as PpsZeitErfassungBatchListViewModel; }
-            Assert.Equal(ZeitRuckmeldungBatchMode.End, again.Mode);
-            again.ItemSelected = again.ListSource.Single();
-            await again.SelectCommand.ExecuteAsync();
-            var end = (PpsZeitErfassungBatchViewModel)(await app.WaitFor<PpsZeiterfassungBatchEndPage>()).BindingContext;
-            end.MengeShown = "3";   // typed into the quantity field and confirmed
-            await end.SubmitMengeCommand.ExecuteAsync();
-            await end.StopCommand.ExecuteAsync();
-
-            for (var i = 0; i < 50 && (app.Top.BindingContext == again || !(app.Top is PpsZeiterfassungBatchListPage)); i++) await Task.Delay(100);
-            await app.Top.Navigation.PopAsync();
-            await app.WaitFor<BelegartPage>();
-
+            await EndBatch(await OpenBatchEnd(), "3");
             using (var server = app.Server())
             {
-                var rows = server.Query(BatchRows).ToList();
+                var rows = server.Query(BatchRows("ZTB")).ToList();
                 Assert.Equal(2, rows.Count);
                 Assert.All(rows, r => Assert.Equal((3m, 3m, "mde1"), ((decimal)r.Menge, (decimal)r.MengeGut, (string)r.MdeErfasserEnde)));
+                Assert.All(rows, r => Assert.NotNull(r.DatumZeitEnde));
+            }
+        }
+
+        [Fact]
+        public async Task BatchChosenAtTheEndReplacesTheStartedRowByOneRowPerOrder()
+        {
+            // mode 4: the time starts on the operation alone, the orders follow when it ends
+            var start = await OpenBatchStart("ZTE");
+            await start.StartCommand.ExecuteAsync();
+            using (var server = app.Server())
+                Assert.Equal(0L, (long)server.QuerySingle(BatchRows("ZTE")).ReferenzBelID);
+
+            await EndBatch(await OpenBatchEnd(), "2", () => ChooseOrders(7101, 7102));
+            using (var server = app.Server())
+            {
+                var rows = server.Query(BatchRows("ZTE")).ToList();
+                Assert.Equal(new[] { 7101L, 7102L }, rows.Select(r => (long)r.ReferenzBelID));
+                Assert.All(rows, r => Assert.Equal(2m, (decimal)r.Menge));
                 Assert.All(rows, r => Assert.NotNull(r.DatumZeitEnde));
             }
         }

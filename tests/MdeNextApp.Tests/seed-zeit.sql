@@ -28,3 +28,9 @@ VALUES (71021, 7102, 1, 1, 'AG', 'ZT-AG', 'ZT-AG', 'Schweißen', 5)
 GO
 INSERT INTO ELBELORPpsArbeitsgaenge (Arbeitsgangnummer, Mandant, Bezeichnung1, Matchcode, Arbeitsplatznummer, Aktiv) VALUES ('ZT-AG', 1, 'Schweißen', 'SCHWEISSEN', 'M1', -1)
 GO
+-- ZTE: batch time recording with the orders chosen when the time ends (mode 4)
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, ZeiterfassungModus, Aktiv, AnzeigeGruppe, MultiBelegModus)
+VALUES ('ZTE', 'Zeiterfassung Sammel Ende', -1, 4, -1, 1, 0)
+GO
+INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, Aktiv) VALUES (1, 'ZTE', 'mde1', 'AP1', -1)
+GO
