@@ -16,7 +16,8 @@ namespace belnetor.Mde.Next
 
     public enum ChargenFreigabestatus { Offen = 0, Freigegeben = 1, Gesperrt = 2, Warnung = 3 }
 
-    public enum MerkmalTyp : short { String = 0, Text = 1, Int = 2, Short = 3, Bool = 4, DateTime = 5 }
+    // abaAnalysenMerkmale.Type holds the ERP's user-field type codes (152 UserDefinedFieldTypEnum), as the analysis check reads it
+    public enum MerkmalTyp : short { String = 10, Text = 12, Int = 4, Short = 3, Bool = 1, DateTime = 8 }
 
     public static class ReservierungCheckMode { public const short Ignore = 0; public const short Warning = 1; }
 

@@ -11,6 +11,8 @@ namespace belnetor.Mde.Next.Views {
         #region Constructor
         public ChargenPage(ChargeBestandViewModel vm) {
             InitializeComponent();
+            // the group header cell of piece .3
+            list.GroupHeaderTemplate = new DataTemplate(new fu { root = this }.LoadDataTemplate);
             BindingContext = vm;
         }
         #endregion

@@ -1,0 +1,111 @@
+using System;
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Xamarin.CommunityToolkit.Extensions;
+using Xamarin.Forms;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>Batch, serial-number, pallet, colli and load-carrier capture as a person drives them on the started app.</summary>
+    [Collection("app")]
+    public class ChargeJobTests(AppFixture app)
+    {
+        // Starts a document type by its Kennzeichen as the document-type page's tap does (it loads the type again by Kennzeichen).
+        async Task<PositionErfassungViewModel> Start(string kennzeichen)
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kennzeichen });
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+            return vm;
+        }
+
+        // Bin (confirmed in the list the app opens), article and quantity, as on the capture page.
+        async Task Capture(PositionErfassungViewModel vm, string bin, string article, string menge)
+        {
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+        }
+
+        async Task Save(PositionErfassungViewModel vm)
+        {
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+        }
+
+        // The analysis page: one value typed into its (only) field, then confirmed.
+        async Task EnterAnalysis(string value)
+        {
+            var page = await Wait<ChargenAnalysenPage>();
+            var entry = page.FindByName<StackLayout>("UserStack").Children.OfType<belnetor.Mde.Next.Controls.IconedEntry>().Single();
+            entry.Text = value;
+            page.SubmitCommand.Execute(null);
+        }
+
+        // Waits for a page; a timeout names what the app showed the person.
+        async Task<T> Wait<T>() where T : Page
+        {
+            try { return await app.WaitFor<T>(); }
+            catch (TimeoutException e) { throw new TimeoutException(e.Message + ": " + Messages()); }
+        }
+
+        static string Messages() => string.Join(" | ", VisualElementExtension.Messages.Select(m => m.Text));
+
+        [Fact]
+        public async Task BatchCaptureBooksAnExistingAndANewBatchWithAnalyses()
+        {
+            var vm = await Start("SUBCH");
+            await Capture(vm, "SUB-01", "SUB-CH", "5");
+
+            var chargen = (ChargeBestandViewModel)(await Wait<ChargenPage>()).BindingContext;
+            // existing batch SUB-C1: 3 pieces, analysis 11,5
+            var existing = chargen.ChargeBestands.Single(c => c.Charge.Charge == "SUB-C1");
+            existing.SwithViewCommand.Execute(null);
+            var charge = (ChargeBestandItemViewModel)(await Wait<ChargePage>()).BindingContext;
+            charge.MengeShown = "3";
+            charge.SetMengeCommand.Execute(null);
+            await EnterAnalysis("11,5");
+            await Wait<ChargenPage>();
+            // a new batch SUB-C2 with the rest, 2 pieces, analysis 13
+            chargen.ChargeFilter = "SUB-C2";
+            chargen.AddChargeCommand.Execute(null);
+            var neu = (ChargeNewViewModel)(await Wait<NewChargePage>()).BindingContext;
+            Assert.Equal(2m, neu.Menge);
+            neu.Verfallsdatum = new DateTime(2027, 9, 30);   // the best-before date the new batch asks for
+            neu.SubmitCommand.Execute(null);
+            await EnterAnalysis("13");
+            await Wait<ChargenPage>();
+            await Task.Delay(300);
+            chargen.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            var rows = server.Query("select c.Charge, c.Menge, c.Verfallsdatum, a.MerkmalID, a.IstwertNum from abaMdeBelegePositionenReferenzCh c "
+                + "join abaMdeBelegePositionen p on p.MachineID = c.MachineID and p.MdeBelID = c.MdeBelID and p.MdeBelPosID = c.MdeBelPosID "
+                + "left join abaMdeBelegePositionenReferenzChAnalysen a on a.MachineID = c.MachineID and a.MdeBelID = c.MdeBelID and a.MdeBelPosID = c.MdeBelPosID and a.MdeBelPosChID = c.MdeBelPosChID "
+                + "where p.Artikelnummer = 'SUB-CH' order by c.Charge").ToList();
+            Assert.True(rows.Count == 2, Messages());
+            Assert.Equal(("SUB-C1", 3m, 901L, 11.5m), ((string)rows[0].Charge, (decimal)rows[0].Menge, (long)rows[0].MerkmalID, (decimal)rows[0].IstwertNum));
+            Assert.Equal(("SUB-C2", 2m, new DateTime(2027, 9, 30), 13m), ((string)rows[1].Charge, (decimal)rows[1].Menge, (DateTime)rows[1].Verfallsdatum, (decimal)rows[1].IstwertNum));
+        }
+    }
+}

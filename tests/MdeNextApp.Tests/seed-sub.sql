@@ -1,0 +1,68 @@
+-- Test data of the batch, serial-number, pallet, colli and load-carrier captures (tests/MdeNextApp.Tests/ChargeJobTests.cs).
+-- Document types SUB* are in no tile group and not assigned to mde1 (the document-type list stays as it is); the tests start them by their Kennzeichen.
+-- The article user fields of the batch and serial-number steps (ChargenConfig, ChargenHelper, serial numbers), as the ERP defines them.
+ALTER TABLE ELBELORArtikel ADD USER_ChargennummerRegel int NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_ChargennummerRegel', 4, 'ChargennummerRegel', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstExterneChargeNotwendig smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstExterneChargeNotwendig', 1, 'IstExterneChargeNotwendig', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstChargeOhneMHD smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstChargeOhneMHD', 1, 'IstChargeOhneMHD', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDManuelleEingabe smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDManuelleEingabe', 3, 'MHDManuelleEingabe', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDME varchar(255) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDME', 10, 'MHDME', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHD int NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHD', 4, 'MHD', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDVorlage datetime NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDVorlage', 8, 'MHDVorlage', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargennummerManuelleEingabe smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_ChargennummerManuelleEingabe', 3, 'ChargennummerManuelleEingabe', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_SeriennummerRegel int NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerRegel', 4, 'SeriennummerRegel', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_SeriennummerManuelleEingabe smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerManuelleEingabe', 3, 'SeriennummerManuelleEingabe', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORArtikel ADD USER_SeriennummerMHDManuelleEingabe smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerMHDManuelleEingabe', 3, 'SeriennummerMHDManuelleEingabe', 255, -1, 0, 0, 0)
+GO
+-- Bin SUB-01 (PlatzID 901) in the main warehouse HL.
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (901, 1, 'HL', 'SUB-01', 'Sub 01', 0)
+GO
+-- Batch-managed article SUB-CH (Chargenpflicht 3) with batch SUB-C1 (4 on SUB-01) and one analysis characteristic (money type).
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv)
+VALUES ('SUB-CH', 1, 'Chargenartikel', 'SUB-CH', 'Stk', 'Stk', 'Stk', 0, 3, 0, -1, -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('SUB-CH', 1, 0, NULL)
+GO
+INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum, abaFreigabeStatus) VALUES (1, 'SUB-CH', 0, 'SUB-C1', '2027-03-31', 3)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 901, 901, 'SUB-CH', 0, 'SUB-C1', 4)
+GO
+INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, Nks, Type, Nullable, Aktiv) VALUES (1, 901, 'Feuchte %', 1, 5, -1, -1)
+GO
+INSERT INTO abaArtikelAnalysenMerkmale (Mandant, Artikelnummer, MerkmalID, AuspraegungID, SollwertNum, MDE, Aktiv) VALUES (1, 'SUB-CH', 901, 0, 12, -1, -1)
+GO
+-- SUBCH: putting away into a bin (stock +1), batches asked (ChargenpflichtModus 1), analyses asked for every batch.
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, ChargenAnalysenModus, MitChargenAnalysen)
+VALUES ('SUBCH', 'Einlagerung Charge', -1, 1, 0, -1, NULL, 3, 0, 1, 1, -1)
+GO
