@@ -7,7 +7,8 @@ namespace belnetor.Mde.Next
 
     public enum PpsZeitSelectFaMode { Stammdaten, Erfasst, Mengenkorrektur, Ende }
 
-    public enum SeriennummernMode { Scannen, Suchen, Bestand, Erfasst }
+    // the page opens in "scan" (the captured list) or "search" (the stock list); its tabs name the same lists
+    public enum SeriennummernMode { Bestand, Erfasst, Scannen = Erfasst, Suchen = Bestand }
 
     public enum CollieErfassungMode { UnlimitedSelf, UnlimitedCharge, UnlimitedSeriennummer, Charge, Seriennummer }
 

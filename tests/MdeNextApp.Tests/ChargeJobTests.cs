@@ -107,5 +107,33 @@ namespace MdeNextApp.Tests
             Assert.Equal(("SUB-C1", 3m, 901L, 11.5m), ((string)rows[0].Charge, (decimal)rows[0].Menge, (long)rows[0].MerkmalID, (decimal)rows[0].IstwertNum));
             Assert.Equal(("SUB-C2", 2m, new DateTime(2027, 9, 30), 13m), ((string)rows[1].Charge, (decimal)rows[1].Menge, (DateTime)rows[1].Verfallsdatum, (decimal)rows[1].IstwertNum));
         }
+
+        [Fact]
+        public async Task SerialCaptureRefusesASerialInStockAndBooksNewOnes()
+        {
+            var vm = await Start("SUBSN");
+            await Capture(vm, "SUB-01", "SUB-SN", "2");
+
+            var sn = (SeriennummernViewModel)(await Wait<SeriennummerPage>()).BindingContext;
+            await Task.Delay(300);
+            Assert.Contains("SUB-S0", sn.SeriennummerBestandsGroups.SelectMany(g => g).Select(s => s.Seriennummer));
+            var before = VisualElementExtension.Messages.Count;
+            sn.SeriennummerFilter = "SUB-S0";   // already in stock: refused for putting away
+            sn.AddSeriennummerCommand.Execute(null);
+            await Task.Delay(500);
+            Assert.Empty(sn.ErfasstSeriennummernGroup[0]);
+            Assert.Contains(VisualElementExtension.Messages.Skip(before), m => m.Text.Contains("SUB-S0"));
+            sn.SeriennummerFilter = "SUB-S1;SUB-S2";   // two serials in one scan
+            sn.AddSeriennummerCommand.Execute(null);
+            await Task.Delay(500);
+            Assert.Equal(0m, sn.RestMenge);
+            sn.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            var serials = server.Query<string>("select s.Seriennummer from abaMdeBelegePositionenReferenzSn s join abaMdeBelegePositionen p "
+                + "on p.MachineID = s.MachineID and p.MdeBelID = s.MdeBelID and p.MdeBelPosID = s.MdeBelPosID where p.Artikelnummer = 'SUB-SN' order by 1");
+            Assert.Equal(new[] { "SUB-S1", "SUB-S2" }, serials);
+        }
     }
 }

@@ -66,3 +66,17 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, ChargenAnalysenModus, MitChargenAnalysen)
 VALUES ('SUBCH', 'Einlagerung Charge', -1, 1, 0, -1, NULL, 3, 0, 1, 1, -1)
 GO
+-- Serial-numbered article SUB-SN (Nachweispflicht 3: serials kept in stock), serial SUB-S0 in stock on SUB-01.
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv)
+VALUES ('SUB-SN', 1, 'Seriennummernartikel', 'SUB-SN', 'Stk', 'Stk', 'Stk', 0, 0, 3, -1, -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('SUB-SN', 1, 0, NULL)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 902, 901, 'SUB-SN', 0, NULL, 1)
+GO
+INSERT INTO ELBELORLagerplatzbestaendeSerienNr (Mandant, BestandsID, Seriennummer) VALUES (1, 902, 'SUB-S0')
+GO
+-- SUBSN: putting away into a bin, serial numbers asked (NachweispflichtModus 1).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus)
+VALUES ('SUBSN', 'Einlagerung Seriennummer', -1, 1, 0, -1, NULL, 3, 0, 0, 1)
+GO
