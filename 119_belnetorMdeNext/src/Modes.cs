@@ -8,7 +8,8 @@ namespace belnetor.Mde.Next
     // the batch builder opens the order choice as Mengenkorrektur (nothing recorded yet: the master list) or Ende (the recorded orders)
     public enum PpsZeitSelectFaMode { Stammdaten, Erfasst, Mengenkorrektur = Stammdaten, Ende = Erfasst }
 
-    public enum SeriennummernMode { Scannen, Suchen, Bestand, Erfasst }
+    // the page opens in "scan" (the captured list) or "search" (the stock list); its tabs name the same lists
+    public enum SeriennummernMode { Bestand, Erfasst, Scannen = Erfasst, Suchen = Bestand }
 
     public enum CollieErfassungMode { UnlimitedSelf, UnlimitedCharge, UnlimitedSeriennummer, Charge, Seriennummer }
 
