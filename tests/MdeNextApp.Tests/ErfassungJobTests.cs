@@ -1,0 +1,111 @@
+using System;
+using System.Collections;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next.Controls;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Xamarin.Forms;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>
+    /// The capture extras as a person works them on the started app against the started server: photos, memo,
+    /// user fields and signature of a document (APP-16); article search, position list and details (APP-13).
+    /// </summary>
+    [Collection("app")]
+    public class ErfassungJobTests(AppFixture app)
+    {
+        // Opens document type kz (tapped as on the document-type page: the tap reloads the type by its Kennzeichen)
+        // and captures bin, article and quantity on the capture page.
+        async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge)
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kz });
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            return vm;
+        }
+
+        static readonly byte[] Png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==");
+
+        [Fact]
+        public async Task DocumentKeepsPhotoMemoUserFieldAndSignature()
+        {
+            var vm = await Capture("EXS", "EX-01", "EX-1", "4");
+
+            // photos: the camera icon on the photo page takes two, the second is opened and deleted
+            var photo = Path.Combine(app.DataDir, "ex-photo.png");
+            File.WriteAllBytes(photo, Png);
+            vm.ShowPhotoCommand.Execute(null);
+            var photos = await app.WaitFor<MdeBelegeBilderPage>();
+            await Task.Delay(300);
+            var grid = photos.FindByName<Grid>("picGrid");
+            var camera = grid.Children.OfType<Label>().Single();
+            for (var i = 0; i < 2; i++)
+            {
+                Xamarin.Essentials.Platform.Camera.Enqueue(photo);
+                ((TapGestureRecognizer)camera.GestureRecognizers.Single()).SendTapped(camera);
+                await Task.Delay(300);
+            }
+            var second = ((Grid)grid.Children.Last()).Children.OfType<Image>().Single();
+            ((TapGestureRecognizer)second.GestureRecognizers.Single()).SendTapped(second);
+            var bild = await app.WaitFor<MdeBelegBildPage>();
+            bild.DeleteCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<MdeBelegeBilderPage>();
+            await Task.Delay(300);
+            photos.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
+            // memo of the document
+            vm.ShowMdeBelegKopfInfoCommand.Execute(null);
+            var memo = await app.WaitFor<MemoPage>();
+            memo.Memo = "Karton beschädigt";
+            memo.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
+            // save: the type asks for its header user field, then for the signature
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            var fields = await app.WaitFor<UserFieldsPage>();
+            var entry = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
+            entry.Text = "LS-4711";
+            entry.SubmitCommand.Execute(null);
+            await Task.Delay(500);
+            fields.SubmitCommand.Execute(null);
+            var sign = await app.WaitFor<SignaturePadPage>();
+            sign.UnterschriftKlartext = "M. Muster";
+            sign.FindByName<SignaturePad.Forms.SignaturePadView>("signatureView").AddStroke(new[] { new Point(1, 1), new Point(20, 8), new Point(40, 2) });
+            sign.SubmitCommand.Execute(null);
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+
+            using var server = app.Server();
+            var beleg = server.QuerySingle("select MdeBelID, SessionID, Memo, USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXS' and MachineID = 'HEADLESS-01'");
+            Assert.Equal(("Karton beschädigt", "LS-4711"), ((string)beleg.Memo, (string)beleg.USER_EXLieferschein));
+            var bilder = server.Query("select Bild, BildTyp, BildText from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by Id", new { id = (long)beleg.MdeBelID }).ToList();
+            Assert.Equal(2, bilder.Count);
+            Assert.Equal(Png, (byte[])bilder[0].Bild);
+            Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));
+            Assert.Equal(0x89, ((byte[])bilder[1].Bild)[0]);   // the signature as PNG
+        }
+    }
+}
