@@ -49,7 +49,7 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task DocumentKeepsPhotoMemoUserFieldAndSignature()
         {
-            var vm = await Capture("EXS", "EX-01", "EX-1", "4");
+            var vm = await Capture("EXS", "EX-01", "EX-1", "91");
 
             // photos: the camera icon on the photo page takes two, the second is opened and deleted
             var photo = Path.Combine(app.DataDir, "ex-photo.png");
@@ -107,5 +107,67 @@ namespace MdeNextApp.Tests
             Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));
             Assert.Equal(0x89, ((byte[])bilder[1].Bild)[0]);   // the signature as PNG
         }
-    }
+    
+        [Fact]
+        public async Task PositionsAreSearchedListedDeletedAndDetailed()
+        {
+            // first position: EX-1 scanned; second: the article picked from the search list
+            var vm = await Capture("EXP", "EX-01", "EX-1", "93");
+            vm.SelectArtikelCommand.Execute(null);
+            var search = (ListViewWithFilterViewModel<ArtikelItem>)(await app.WaitFor<ListViewWithFilterPage>()).BindingContext;
+            search.Filter = "ex-2";
+            System.Threading.SynchronizationContext.SetSynchronizationContext(new System.Threading.SynchronizationContext());   // typed on the UI thread, which has one
+            await search.FilterCommand.ExecuteAsync();
+            System.Threading.SynchronizationContext.SetSynchronizationContext(null);
+            var found = search.Items.Single();
+            Assert.Equal("EX-2", found.Artikelnummer);
+            search.SelectedObject = found;
+            await search.ItemSelectedCommand.ExecuteAsync();
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+            Assert.Equal("EX-2", vm.MdeBelegPosition.Artikelnummer);
+            vm.Menge = "95";
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+
+            // the position list shows both; EX-2 is deleted there, then a new position is asked for
+            vm.ShowPositionsCommand.Execute(null);
+            var list = (BelegPositionenViewModel)(await app.WaitFor<BelegPositionenPage>()).BindingContext;
+            var ist = list.MdeBelegPositionsGroupsShown.Single(g => g.Key == "ist");
+            Assert.Equal(new[] { "EX-1", "EX-2" }, ist.Select(p => p.Artikelnummer).OrderBy(a => a));
+            list.SelectedObject = ist.Single(p => p.Artikelnummer == "EX-2");
+            list.DeletePositionCommand.Execute(null);
+            await Task.Delay(500);
+            Assert.Equal("EX-1", ist.Single().Artikelnummer);
+            list.AddNewPositionCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+
+            // details of the captured position: memo tab, edited and kept on the position
+            vm.ShowPositionsCommand.Execute(null);
+            list = (BelegPositionenViewModel)(await app.WaitFor<BelegPositionenPage>()).BindingContext;
+            list.SelectedObject = list.MdeBelegPositionsGroupsShown.Single(g => g.Key == "ist").Single();
+            await list.ItemSelectedCommand.ExecuteAsync();
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.ShowPositionInfoCommand.Execute(null);
+            var details = await app.WaitFor<BelegPositiondetailsPage>();
+            var memo = details.FindByName<ContentPage>("PositionArtikelInfoMemo").BindingContext;   // the tab's view model is internal
+            System.Reflection.PropertyInfo Prop(string name) => memo.GetType().GetProperty(name);
+            ((System.Windows.Input.ICommand)Prop("SetMemoEditableCommand").GetValue(memo)).Execute(null);
+            Prop("Memo").SetValue(memo, "Ecke oben");
+            ((System.Windows.Input.ICommand)Prop("SaveMemoCommand").GetValue(memo)).Execute(null);
+            details.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+            using var server = app.Server();
+            var pos = server.Query("select p.Artikelnummer, p.Menge, p.Memo from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
+                + "where b.MdeBelegkennzeichen = 'EXP' and p.MachineID = 'HEADLESS-01'").Single();
+            Assert.Equal(("EX-1", 93m, "Ecke oben"), ((string)pos.Artikelnummer, (decimal)pos.Menge, (string)pos.Memo));
+        }
+}
 }

@@ -1,9 +1,9 @@
 -- Test data of the capture extras (user fields, memo, photos, signature; article search, position list/details):
 -- a stock-movement type EXS that asks for a header user field and a signature on save, its user field on the
 -- documents (ERP user field of class MDE-Beleg and its column), an article EX-1 and a bin EX-01.
--- mde1 has no row for EXS, so the user's document-type list stays as it is; the tests tap EXS by Kennzeichen.
+-- The EX types belong to no display group, so the user's document-type list stays as it is; the tests tap them by Kennzeichen.
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, MitUnterschrift)
-VALUES ('EXS', 'Extras Einlagerung', -1, 1, 0, -1, 1, 3, 0, -1)
+VALUES ('EXS', 'Extras Einlagerung', -1, 1, 0, -1, NULL, 3, 0, -1)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('MDE-Beleg', 'USER_EXLieferschein', 10, 'Lieferschein', 255, -1, 0, 0, 0)
 GO
@@ -17,4 +17,13 @@ GO
 INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('EX-1', 1, 0, '4000000009101')
 GO
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9101, 1, 'HL', 'EX-01', 'Extras 01', 0)
+GO
+-- A plain stock-movement type EXP and a second article EX-2 (position list, details, article search).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus)
+VALUES ('EXP', 'Extras Positionen', -1, 1, 0, -1, NULL, 3, 0)
+GO
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Aktiv, Artikelgruppe, Lagerfuehrung)
+VALUES ('EX-2', 1, 'Extras Scheibe M6', 'EXTRAS SCHEIBE', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, 'KLEIN', -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('EX-2', 1, 0, '4000000009118')
 GO
