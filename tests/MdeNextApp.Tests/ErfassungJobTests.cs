@@ -169,5 +169,47 @@ namespace MdeNextApp.Tests
                 + "where b.MdeBelegkennzeichen = 'EXP' and p.MachineID = 'HEADLESS-01'").Single();
             Assert.Equal(("EX-1", 93m, "Ecke oben"), ((string)pos.Artikelnummer, (decimal)pos.Menge, (string)pos.Memo));
         }
+
+        [Fact]
+        public async Task BinStockOffersSeveralArticlesAtOnce()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "EXM" });
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "EX-01";
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+
+            // the bin's stock to choose from: both articles are taken
+            var choice = (ArtikelMultiSelectViewModel)(await app.WaitFor<ArtikelMultiSelectPage>()).BindingContext;
+            Assert.Equal(new[] { ("EX-1", 10m), ("EX-2", 20m) }, choice.ArtikelnShowList.Select(a => (a.Item.Artikelnummer, a.Item.Bestand)).OrderBy(a => a));
+            await choice.SelectAllCommand.ExecuteAsync();
+            await choice.SubmitCommand.ExecuteAsync();
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+
+            // one after the other: the first article is on the page, the second follows the first's quantity
+            var captured = new System.Collections.Generic.List<string>();
+            foreach (var menge in new[] { "97", "98" })
+            {
+                captured.Add(vm.MdeBelegPosition.Artikelnummer);
+                vm.Menge = menge;
+                vm.HandleMengeInputCommand.Execute(null);
+                await Task.Delay(1000);
+            }
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+
+            Assert.Equal(new[] { "EX-1", "EX-2" }, captured);
+            using var server = app.Server();
+            var pos = server.Query<(string, decimal, long)>("select p.Artikelnummer, p.Menge, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
+                + "where b.MdeBelegkennzeichen = 'EXM' and p.MachineID = 'HEADLESS-01' order by p.Artikelnummer");
+            Assert.Equal(new[] { ("EX-1", 97m, 9101L), ("EX-2", 98m, 9101L) }, pos);
+        }
 }
 }

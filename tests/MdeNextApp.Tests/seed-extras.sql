@@ -27,3 +27,12 @@ VALUES ('EX-2', 1, 'Extras Scheibe M6', 'EXTRAS SCHEIBE', 'Stk', 'Stk', 'Stk', 0
 GO
 INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('EX-2', 1, 0, '4000000009118')
 GO
+-- A stock-movement type EXM that offers the bin's stock for a multiple article choice after the bin (ArtikelZuLagerplatzModus 1),
+-- and the stock of bin EX-01: 10 x EX-1, 20 x EX-2.
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ArtikelZuLagerplatzModus)
+VALUES ('EXM', 'Extras Mehrfachwahl', -1, 1, 0, -1, NULL, 3, 0, 1)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9101, 9101, 'EX-1', 0, NULL, 10)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9102, 9101, 'EX-2', 0, NULL, 20)
+GO

@@ -35,6 +35,8 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 //Position speichern, falls noch nicht passiert
                 await SetPosition(null, true);
+                // the queued input goes into a new position of the builder
+                MdeBelegPosition = await MdeBuilder.SuggestNextPosition(new SuggestPositionBehavior { NewPositionNeeded = true });
                 //Queue abarbeiten
                 var userInputCommandQueueItem = UserInputCommandQueue.Dequeue();
 
