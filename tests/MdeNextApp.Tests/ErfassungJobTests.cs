@@ -1,0 +1,215 @@
+using System;
+using System.Collections;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next.Controls;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Xamarin.Forms;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>
+    /// The capture extras as a person works them on the started app against the started server: photos, memo,
+    /// user fields and signature of a document (APP-16); article search, position list and details (APP-13).
+    /// </summary>
+    [Collection("app")]
+    public class ErfassungJobTests(AppFixture app)
+    {
+        // Opens document type kz (tapped as on the document-type page: the tap reloads the type by its Kennzeichen)
+        // and captures bin, article and quantity on the capture page.
+        async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge)
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kz });
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(1000);
+            vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+            return vm;
+        }
+
+        static readonly byte[] Png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==");
+
+        [Fact]
+        public async Task DocumentKeepsPhotoMemoUserFieldAndSignature()
+        {
+            var vm = await Capture("EXS", "EX-01", "EX-1", "91");
+
+            // photos: the camera icon on the photo page takes two, the second is opened and deleted
+            var photo = Path.Combine(app.DataDir, "ex-photo.png");
+            File.WriteAllBytes(photo, Png);
+            vm.ShowPhotoCommand.Execute(null);
+            var photos = await app.WaitFor<MdeBelegeBilderPage>();
+            await Task.Delay(300);
+            var grid = photos.FindByName<Grid>("picGrid");
+            var camera = grid.Children.OfType<Label>().Single();
+            for (var i = 0; i < 2; i++)
+            {
+                Xamarin.Essentials.Platform.Camera.Enqueue(photo);
+                ((TapGestureRecognizer)camera.GestureRecognizers.Single()).SendTapped(camera);
+                await Task.Delay(300);
+            }
+            var second = ((Grid)grid.Children.Last()).Children.OfType<Image>().Single();
+            ((TapGestureRecognizer)second.GestureRecognizers.Single()).SendTapped(second);
+            var bild = await app.WaitFor<MdeBelegBildPage>();
+            bild.DeleteCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<MdeBelegeBilderPage>();
+            await Task.Delay(300);
+            photos.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
+            // memo of the document
+            vm.ShowMdeBelegKopfInfoCommand.Execute(null);
+            var memo = await app.WaitFor<MemoPage>();
+            memo.Memo = "Karton beschädigt";
+            memo.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
+            // save: the type asks for its header user field, then for the signature
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            var fields = await app.WaitFor<UserFieldsPage>();
+            var entry = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
+            entry.Text = "LS-4711";
+            entry.SubmitCommand.Execute(null);
+            await Task.Delay(500);
+            fields.SubmitCommand.Execute(null);
+            var sign = await app.WaitFor<SignaturePadPage>();
+            sign.UnterschriftKlartext = "M. Muster";
+            sign.FindByName<SignaturePad.Forms.SignaturePadView>("signatureView").AddStroke(new[] { new Point(1, 1), new Point(20, 8), new Point(40, 2) });
+            sign.SubmitCommand.Execute(null);
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+
+            using var server = app.Server();
+            var beleg = server.QuerySingle("select MdeBelID, SessionID, Memo, USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXS' and MachineID = 'HEADLESS-01'");
+            Assert.Equal(("Karton beschädigt", "LS-4711"), ((string)beleg.Memo, (string)beleg.USER_EXLieferschein));
+            var bilder = server.Query("select Bild, BildTyp, BildText from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by Id", new { id = (long)beleg.MdeBelID }).ToList();
+            Assert.Equal(2, bilder.Count);
+            Assert.Equal(Png, (byte[])bilder[0].Bild);
+            Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));
+            Assert.Equal(0x89, ((byte[])bilder[1].Bild)[0]);   // the signature as PNG
+        }
+    
+        [Fact]
+        public async Task PositionsAreSearchedListedDeletedAndDetailed()
+        {
+            // first position: EX-1 scanned; second: the article picked from the search list
+            var vm = await Capture("EXP", "EX-01", "EX-1", "93");
+            vm.SelectArtikelCommand.Execute(null);
+            var search = (ListViewWithFilterViewModel<ArtikelItem>)(await app.WaitFor<ListViewWithFilterPage>()).BindingContext;
+            search.Filter = "ex-2";
+            System.Threading.SynchronizationContext.SetSynchronizationContext(new System.Threading.SynchronizationContext());   // typed on the UI thread, which has one
+            await search.FilterCommand.ExecuteAsync();
+            System.Threading.SynchronizationContext.SetSynchronizationContext(null);
+            var found = search.Items.Single();
+            Assert.Equal("EX-2", found.Artikelnummer);
+            search.SelectedObject = found;
+            await search.ItemSelectedCommand.ExecuteAsync();
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+            Assert.Equal("EX-2", vm.MdeBelegPosition.Artikelnummer);
+            vm.Menge = "95";
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(1000);
+
+            // the position list shows both; EX-2 is deleted there, then a new position is asked for
+            vm.ShowPositionsCommand.Execute(null);
+            var list = (BelegPositionenViewModel)(await app.WaitFor<BelegPositionenPage>()).BindingContext;
+            var ist = list.MdeBelegPositionsGroupsShown.Single(g => g.Key == "ist");
+            Assert.Equal(new[] { "EX-1", "EX-2" }, ist.Select(p => p.Artikelnummer).OrderBy(a => a));
+            list.SelectedObject = ist.Single(p => p.Artikelnummer == "EX-2");
+            list.DeletePositionCommand.Execute(null);
+            await Task.Delay(500);
+            Assert.Equal("EX-1", ist.Single().Artikelnummer);
+            list.AddNewPositionCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+
+            // details of the captured position: memo tab, edited and kept on the position
+            vm.ShowPositionsCommand.Execute(null);
+            list = (BelegPositionenViewModel)(await app.WaitFor<BelegPositionenPage>()).BindingContext;
+            list.SelectedObject = list.MdeBelegPositionsGroupsShown.Single(g => g.Key == "ist").Single();
+            await list.ItemSelectedCommand.ExecuteAsync();
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.ShowPositionInfoCommand.Execute(null);
+            var details = await app.WaitFor<BelegPositiondetailsPage>();
+            var memo = details.FindByName<ContentPage>("PositionArtikelInfoMemo").BindingContext;   // the tab's view model is internal
+            System.Reflection.PropertyInfo Prop(string name) => memo.GetType().GetProperty(name);
+            ((System.Windows.Input.ICommand)Prop("SetMemoEditableCommand").GetValue(memo)).Execute(null);
+            Prop("Memo").SetValue(memo, "Ecke oben");
+            ((System.Windows.Input.ICommand)Prop("SaveMemoCommand").GetValue(memo)).Execute(null);
+            details.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+            using var server = app.Server();
+            var pos = server.Query("select p.Artikelnummer, p.Menge, p.Memo from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
+                + "where b.MdeBelegkennzeichen = 'EXP' and p.MachineID = 'HEADLESS-01'").Single();
+            Assert.Equal(("EX-1", 93m, "Ecke oben"), ((string)pos.Artikelnummer, (decimal)pos.Menge, (string)pos.Memo));
+        }
+
+        [Fact]
+        public async Task BinStockOffersSeveralArticlesAtOnce()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "EXM" });
+            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "EX-01";
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+
+            // the bin's stock to choose from: both articles are taken
+            var choice = (ArtikelMultiSelectViewModel)(await app.WaitFor<ArtikelMultiSelectPage>()).BindingContext;
+            Assert.Equal(new[] { ("EX-1", 10m), ("EX-2", 20m) }, choice.ArtikelnShowList.Select(a => (a.Item.Artikelnummer, a.Item.Bestand)).OrderBy(a => a));
+            await choice.SelectAllCommand.ExecuteAsync();
+            await choice.SubmitCommand.ExecuteAsync();
+            await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+
+            // one after the other: the first article is on the page, the second follows the first's quantity
+            var captured = new System.Collections.Generic.List<string>();
+            foreach (var menge in new[] { "97", "98" })
+            {
+                captured.Add(vm.MdeBelegPosition.Artikelnummer);
+                vm.Menge = menge;
+                vm.HandleMengeInputCommand.Execute(null);
+                await Task.Delay(1000);
+            }
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+
+            Assert.Equal(new[] { "EX-1", "EX-2" }, captured);
+            using var server = app.Server();
+            var pos = server.Query<(string, decimal, long)>("select p.Artikelnummer, p.Menge, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
+                + "where b.MdeBelegkennzeichen = 'EXM' and p.MachineID = 'HEADLESS-01' order by p.Artikelnummer");
+            Assert.Equal(new[] { ("EX-1", 97m, 9101L), ("EX-2", 98m, 9101L) }, pos);
+        }
+}
+}
