@@ -79,6 +79,23 @@ namespace MdeNextApp.Tests
             await Task.Delay(500);
         }
 
+        // Save on the inventory type: the next document of the count list opens (its capture page).
+        async Task<PositionErfassungViewModel> SaveAndNext(PositionErfassungViewModel vm)
+        {
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            for (var i = 0; i < 100 && (app.Top as ErfassungPositionenPage)?.BindingContext is var next && (next == null || next == vm); i++) await Task.Delay(100);
+            return await Capture();
+        }
+
+        // The back key on the capture page (nothing captured): the workflow ends on the document-type page.
+        async Task Close()
+        {
+            app.Top.SendBackButtonPressed();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+        }
+
         const string Saved = "select b.Empfaenger, b.Referenznummer, p.Artikelnummer, p.Menge, p.LagerPlatzID, p.PosType from abaMdeBelegePositionen p "
             + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = @kz and p.LagerPlatzID = @bin";
 
@@ -88,7 +105,9 @@ namespace MdeNextApp.Tests
             var vm = await OpenCountList();
             var offered = await SelectBin(vm, "INV-01");
             await ArticleAndQuantity(vm, "INV-1", "18");
-            await Save(vm);
+            var next = await SaveAndNext(vm);   // the next document stays on count list 9401, not asked again
+            Assert.Equal(("9401", 0), (next.MdeBuilder.MdeBeleg.Empfaenger, next.MdeBuilder.MdeBeleg.Positionen.Count));
+            await Close();
 
             Assert.Equal(new[] { "INV-01", "INV-03" }, offered);
             using var server = app.Server();
@@ -109,7 +128,8 @@ namespace MdeNextApp.Tests
             await SelectBin(vm, "INV-03");
             vm.LeerInventurLagerplatzCommand.Execute(null);   // "bin is empty"
             await Task.Delay(1000);
-            await Save(vm);
+            await SaveAndNext(vm);
+            await Close();
 
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "INV", bin = 9403 });

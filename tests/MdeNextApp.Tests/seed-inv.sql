@@ -1,6 +1,7 @@
 -- Inventory count (APP-08) and special documents (APP-10), tests InventurJobTests: article INV-1 (stock-kept),
 -- bins INV-01 and INV-03 (on count list 9401) and INV-02 (not on it) in stock location HL, count list 9401 "Inventur INV",
--- document types INV (inventory, count lists from view abavwInvZaehllisten) and INVS (special document).
+-- document types INV (inventory, count lists from view abavwInvZaehllisten, one document after the other on the
+-- count list chosen first: MultiBelegModus 2) and INVS (special document).
 -- Both types sit in tile group 1 (Lager) of mde1 at AP1, beside UM and WE.
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, DezimalstellenLager, Chargenpflicht, Nachweispflicht, Aktiv, Lagerfuehrung, Artikelgruppe)
 VALUES ('INV-1', 1, 'Zählartikel', 'ZAEHLARTIKEL', 'Stk', 'Stk', 'Stk', 0, 0, 0, 0, -1, -1, 'KLEIN')
@@ -29,7 +30,7 @@ SELECT b.Mandant, b.ZaehllisteID AS ReferenzBelID, 0 AS ReferenzVorID, b.Zaehlli
 FROM KHKIVBelege b WHERE b.IstVerbucht = 0
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstInventur, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, SollbelegView)
-VALUES ('INV', 'Inventur', -1, -1, 1, 0, -1, 1, 3, 0, 'abavwInvZaehllisten')
+VALUES ('INV', 'Inventur', -1, -1, 1, 0, -1, 1, 3, 2, 'abavwInvZaehllisten')
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstSonderBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus)
 VALUES ('INVS', 'Sonderbeleg', -1, 1, 0, -1, 1, 3, 0)
