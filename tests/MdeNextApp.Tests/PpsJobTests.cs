@@ -1,3 +1,4 @@
+using System.Collections;
 using System.Linq;
 using System.Threading.Tasks;
 using belnetor.Mde.Next.Builders;
@@ -15,21 +16,42 @@ namespace MdeNextApp.Tests
     [Collection("app")]
     public class PpsJobTests(AppFixture app)
     {
-        // Opens a production document type from the favourites, as a person taps it there.
+        BelegartPage started;
+
+        // The worker moves to a workstation (menu), then back to the document areas, which open its document types anew.
+        async Task AtWorkstation(string arbeitsplatz)
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            var choose = ((MainFlyoutPage)app.App.MainPage).ChangeArbeitsplatz_ClickedAsync();
+            var list = (await app.WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
+            list.SelectedItem = ((IEnumerable)list.ItemsSource).Cast<MdeArbeitsplatzItem>().Single(a => a.Arbeitsplatz == arbeitsplatz);
+            await choose;
+            await types.Navigation.PopAsync();
+            await Reopened(types);
+        }
+
+        // The document-type page opened anew by the document areas (after a workflow closed it, or after a change of workstation).
+        async Task Reopened(BelegartPage old)
+        {
+            for (var i = 0; i < 100 && (app.Top == old || !(app.Top is BelegartPage)); i++)
+                await Task.Delay(100);
+            Assert.True(app.Top is BelegartPage && app.Top != old);
+        }
+
+        // Opens a production document type at the production workstation.
         async Task<FaViewModel> OpenPps(string kennzeichen)
         {
-            await ((MainFlyoutPage)app.App.MainPage).Favourites_ClickedAsync();
+            await AtWorkstation("PPS1");
+            started = await app.WaitFor<BelegartPage>();
             await app.OpenBelegart(kennzeichen);
             return (FaViewModel)(await app.WaitFor<FaSelectPage>()).BindingContext;
         }
 
-        // Back from the favourites to the document-type page.
-        async Task Leave()
-        {
-            var favourites = await app.WaitFor<BelegartPage>();
-            await favourites.Navigation.PopAsync();
-            await app.WaitFor<BelegartPage>();
-        }
+        // A finished workflow closes the document-type page it was started from; the areas open it anew.
+        Task Finished() => Reopened(started);
+
+        // Back at AP1, where the other jobs run.
+        Task Back() => AtWorkstation("AP1");
 
         async Task<PositionErfassungViewModel> Capture()
         {
@@ -82,7 +104,8 @@ namespace MdeNextApp.Tests
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
+            await Finished();
+            await Back();
 
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "PPSF" });
@@ -105,7 +128,8 @@ namespace MdeNextApp.Tests
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
+            await Finished();
+            await Back();
 
             Assert.Equal("34", suggested);
             using var server = app.Server();
@@ -144,7 +168,8 @@ namespace MdeNextApp.Tests
             }
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
+            await Finished();
+            await Back();
 
             using var server = app.Server();
             var rows = server.Query("select p.PosType, p.Artikelnummer, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID "
@@ -161,9 +186,10 @@ namespace MdeNextApp.Tests
 
             var page = Assert.IsType<FaSelectPage>(app.Top);   // still choosing: the order is not taken
             Assert.Equal(9202, fa.FaBelegItem.BelId);
-            page.SendBackButtonPressed();
+            page.SendBackButtonPressed();   // the order choice is given up
             await Task.Delay(500);
-            await Leave();
+            Assert.Same(started, app.Top);
+            await Back();
         }
 
         [Fact]
