@@ -82,7 +82,7 @@ namespace MdeNextApp.Tests
             + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = @kz";
 
         [Fact]
-        public async Task OutputIsReportedAgainstTheProductionOrderAndSavedOnTheServer()
+        public async Task OutputIsReportedAgainstTheOrderSavedOnTheServerAndTheNextDocumentKeepsTheOrder()
         {
             var fa = await OpenPps("PPSF");
             fa.SelectFaBelegCommand.Execute(null);   // the order list (search icon), narrowed to the typed number
@@ -104,6 +104,11 @@ namespace MdeNextApp.Tests
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
             await Save(vm);
+            // the type keeps the order (MultiBelegModus 2): the next document opens on 9201 at once
+            var next = app.Top;
+            for (var i = 0; i < 50 && !(next is ErfassungPositionenPage && next.BindingContext != vm); i++) { await Task.Delay(100); next = app.Top; }
+            Assert.Equal("9201·FA Rahmen", ((PositionErfassungViewModel)next.BindingContext).TitleCaption2);
+            next.SendBackButtonPressed();
             await Finished();
             await Back();
 
@@ -111,6 +116,7 @@ namespace MdeNextApp.Tests
             var pos = server.QuerySingle(Saved, new { kz = "PPSF" });
             Assert.Equal((9201L, "PPS-F1", 4m, 9101L), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge, (long)pos.LagerPlatzID));
         }
+
         [Fact]
         public async Task MaterialIssueSuggestsTheOpenQuantityOfTheOrderPosition()
         {

@@ -31,7 +31,7 @@ GO
 INSERT INTO abaMdeArbeitsplaetze (Mandant, Arbeitsplatz, Matchcode, Aktiv) VALUES (1, 'PPS1', 'Fertigung', -1)
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, VorschlagLagerplatz)
-VALUES ('PPSF', 'Fertigmeldung', -1, -1, 1, 0, -1, 1, 3, 0, -1)
+VALUES ('PPSF', 'Fertigmeldung', -1, -1, 1, 0, -1, 1, 3, 2, -1)
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, MengenVorschlagModus)
 VALUES ('PPSM', 'Materialentnahme', -1, -1, -1, 0, -1, 1, 3, 0, 2)

@@ -163,7 +163,7 @@ namespace belnetor.Mde.Next.ViewModels
                         // the save was not manual.
                         await Navigation.PopAsync();
                         _taskCompletionSource.SetResult(new BelegErfasungResultMessage(
-							ValidationMessageType.Info, AppResources.CaptionBelegSaved, belegSaveMode != BelegSaveMode.Saving));
+							ValidationMessageType.Success, AppResources.CaptionBelegSaved, belegSaveMode != BelegSaveMode.Saving));
                     }
                 }
             }
