@@ -142,7 +142,8 @@ namespace MdeNextApp.Tests
             var pos = server.QuerySingle(Saved, new { kz = "PPSM" });
             Assert.Equal((9201L, "PPS-M1", 34m), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge));
         }
-            [Fact]
+
+        [Fact]
         public async Task OnlineProductionStartIsRecordedWithItsTargetBin()
         {
             var fa = await OpenPps("PPSO");
@@ -182,7 +183,8 @@ namespace MdeNextApp.Tests
                 + "and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = 'PPSO' and b.FaBelID = 9201 order by p.MdeBelPosID").Select(r => $"{r.PosType} {r.Artikelnummer} {r.LagerPlatzID}");
             Assert.Equal(new[] { "1 PPS-M1 9101", "3001  9101" }, rows);
         }
-            [Fact]
+
+        [Fact]
         public async Task AnOrderNotYetReleasedIsRefused()
         {
             var fa = await OpenPps("PPSF");
