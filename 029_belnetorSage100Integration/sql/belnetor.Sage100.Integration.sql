@@ -9,6 +9,7 @@ CREATE TABLE abaEigenschaften (
     Cache smallint NULL,
     Wert varchar(255) NULL,
     Bezeichnung varchar(255) NULL,
+    [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Typ, Eigenschaft, Bereich)
 )
 GO

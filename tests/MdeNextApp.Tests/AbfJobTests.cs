@@ -99,5 +99,32 @@ namespace MdeNextApp.Tests
                 + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id", new { id = (long)beleg.MdeBelID });
             Assert.Equal((3m, 9601L, 960201L), ((decimal)pos.Menge, (long)pos.LagerPlatzID, (long)pos.ReferenzBelPosID));
         }
+    
+        [Fact]
+        public async Task GoodsReceiptAgainstATargetDocumentLocksItAndFollowsTheServersRoute()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AWE" });
+            var list = (SelectItemBaseViewModel<MdeBelegListItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(500);
+            list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));   // a tap on the target document
+            var lp = (LpViewModel)(await app.WaitFor<LpSelectPage>()).BindingContext;   // the start bin of the route
+            lp.Kurzbezeichnung = "ABF-01";
+            await lp.SubmitLagerplatzCommand.ExecuteAsync();
+            var page = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+
+            using var server = app.Server();
+            const string target = "select InBearbeitung, IstBearbeitet from abaMdeBelege where MachineID = 'SERVER' and MdeBelID = 9603";
+            Assert.Equal("mde1", server.QuerySingle(target).InBearbeitung);   // locked for the user while captured
+            Assert.Equal((1, 9601), (page.MdeBelegPosition.SollBelegPosition.MdeBelPosID, page.MdeBelegPosition.LagerPlatzID));   // the route's next position
+            await Save(await Capture("ABF-01", "ABF-1", "6"));
+
+            var after = server.QuerySingle(target);
+            Assert.Equal((null, -1L), ((string)after.InBearbeitung, (long)after.IstBearbeitet));   // released, marked as worked on
+            var pos = server.QuerySingle("select p.Menge, p.SollbelegBelPosId from abaMdeBelegePositionen p join abaMdeBelege b on b.MachineID = p.MachineID and b.MdeBelID = p.MdeBelID "
+                + "where b.MachineID = 'HEADLESS-01' and b.ReferenzMdeBelId = 9603");
+            Assert.Equal((6m, 1L), ((decimal)pos.Menge, (long)pos.SollbelegBelPosId));
+        }
     }
 }

@@ -60,3 +60,22 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, OnlineAbfBelegModus, OnlineAbfBelegModusTage, Referenzfeld, IstKommissionierung, IstLagerbestandPruefen)
 VALUES ('AVK', 'Kommissionierung', -1, -1, -1, -1, NULL, 3, 0, 1, 0, 'VK', -1, 2)
 GO
+-- Goods receipt against a target document the ERP put into abaMdeBelege (local source, OnlineAbfBelegModus 0):
+-- document 9603 of supplier K-ABF1 expects 6 x ABF-1 on ABF-01. Type AWE locks the document while it is worked
+-- on and takes its next position from the server's route (property 10027). Not in a tile group, as AVK.
+CREATE VIEW abavwAbfSollBelege AS
+SELECT b.Mandant, b.MachineID, b.SessionID, b.MdeBelID, b.MdeBelegkennzeichen, b.InBearbeitung, b.Standort, b.Liefertermin,
+       b.ReferenzBelID, b.FarbeIdHex, b.Matchcode AS Feld1, b.Referenznummer AS Feld2, b.Empfaenger AS Feld3
+FROM abaMdeBelege b WHERE b.IstSollBeleg = -1 AND b.IstVerarbeitet = 0 AND b.MdeBelegkennzeichen = 'AWE'
+GO
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, MengeArt, MultiBelegModus, OnlineAbfBelegModus, Referenzfeld, SollbelegView, SollbelegSperrModus)
+VALUES ('AWE', 'Wareneingang Soll', -1, 1, -1, -1, 3, 0, 0, 'EK', 'abavwAbfSollBelege', 1)
+GO
+INSERT INTO abaEigenschaften (Mandant, Typ, Eigenschaft, Bereich, Wert) VALUES (1, 0, 10027, 'AWE', '1')
+GO
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Empfaenger, Belegdatum, Referenznummer, ReferenzBelID, IstSollBeleg, IstVerarbeitet, IstBearbeitet, Matchcode)
+VALUES ('SERVER', 1, 1, 9603, 'AWE', 'Wareneingang Soll', 'K-ABF1', '2026-12-10', 'B-9603', 96030, -1, 0, 0, 'Lieferant Abf')
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeBasis, MengeVerarbeitet, Mengeneinheit, LagerPlatzID, PosType)
+VALUES (1, 'SERVER', 1, 9603, 1, 1, 'ABF-1', 0, 'Abf Mutter M6', 6, 6, 0, 'Stk', 9601, 0)
+GO
