@@ -126,5 +126,31 @@ namespace MdeNextApp.Tests
                 + "where b.MachineID = 'HEADLESS-01' and b.ReferenzMdeBelId = 9603");
             Assert.Equal((6m, 1L), ((decimal)pos.Menge, (long)pos.SollbelegBelPosId));
         }
+    
+        [Fact]
+        public async Task CancellingACaptureReleasesTheTargetDocumentAndDropsItsScannedPositions()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AWE" });
+            var list = (SelectItemBaseViewModel<MdeBelegListItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(500);
+            list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));
+            var lp = (LpViewModel)(await app.WaitFor<LpSelectPage>()).BindingContext;
+            lp.Kurzbezeichnung = "ABF-01";
+            await lp.SubmitLagerplatzCommand.ExecuteAsync();
+            var vm = await Capture("ABF-01", "ABF-1", "4");
+            var mdeBelId = vm.MdeBuilder.MdeBeleg.MdeBelID;
+            using var server = app.Server();
+            const string scanned = "select count(*) from abaTmpMDEGescanntePositionen where MachineID = 'HEADLESS-01' and MdeBelID = @mdeBelId";
+            Assert.Equal(1, server.QuerySingle<int>(scanned, new { mdeBelId }));
+
+            app.Top.SendBackButtonPressed();   // the device's back key; the app asks before it drops the captured position
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+
+            Assert.Equal(0, server.QuerySingle<int>(scanned, new { mdeBelId }));
+            Assert.Null(server.QuerySingle<string>("select InBearbeitung from abaMdeBelege where MachineID = 'SERVER' and MdeBelID = 9603"));
+        }
     }
 }
