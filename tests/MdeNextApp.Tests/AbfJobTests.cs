@@ -46,7 +46,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task GoodsReceiptAgainstAPurchaseProcessIsCapturedAndSaved()
         {
-            await app.OpenBelegart("WE");
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AEK" });   // as a favourite tap: the handler loads the type by its Kennzeichen
             var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
             vorgang.VorgangCaption = "9601";   // the process number, as scanned from the delivery note
             await vorgang.SetCommand.ExecuteAsync();
@@ -65,7 +66,7 @@ namespace MdeNextApp.Tests
             await Save(vm);
 
             using var server = app.Server();
-            var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'WE'");
+            var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'AEK'");
             Assert.Equal((9601L, "K-ABF1", "EK"), ((long)beleg.VorgangID, (string)beleg.Empfaenger, (string)beleg.ReferenzTyp));
             var pos = server.QuerySingle("select p.Menge, p.LagerPlatzID, r.VorPosID, r.ReferenzBelPosID from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenz r "
                 + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id and p.Artikelnummer = 'ABF-1'", new { id = (long)beleg.MdeBelID });
@@ -78,7 +79,7 @@ namespace MdeNextApp.Tests
         public async Task PickingOfASalesProcessTakesTheOpenQuantityFromTheBin()
         {
             var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AVK" });   // as a favourite tap: the handler loads the type by its Kennzeichen
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AVK" });
             var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
             vorgang.VorgangCaption = "9602";
             await vorgang.SetCommand.ExecuteAsync();

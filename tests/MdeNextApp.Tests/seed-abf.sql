@@ -1,6 +1,7 @@
 -- Goods receipt ("Abfertigung", EK) against an ERP purchase process: supplier K-ABF1 ordered 8 x ABF-1 in
--- process 9601 (order document 96010); receipt bin ABF-01. Document type WE captures goods receipts online
--- against the process's open quantities (OnlineAbfBelegModus 1).
+-- process 9601 (order document 96010); receipt bin ABF-01. Document type AEK captures goods receipts online
+-- against the process's open quantities (OnlineAbfBelegModus 1). The Abf types stand in no tile group (mde1's list
+-- stays as it is); the tests open them as a favourite tap does, by their Kennzeichen.
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Aktiv, Artikelgruppe, Lagerfuehrung)
 VALUES ('ABF-1', 1, 'Abf Mutter M6', 'ABF MUTTER', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, 'KLEIN', -1)
 GO
@@ -25,19 +26,18 @@ VALUES (1, 9601, 96011, 0, 0, 'ABF-1', 0, 8, 0, 0)
 GO
 INSERT INTO ELBELOREKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUES (1, 96010, 960101, 96011)
 GO
-UPDATE abaMdeBelegarten SET IstEKBeleg = -1, Bestandswirkung = 1, OnlineAbfBelegModus = 1, OnlineAbfBelegModusTage = 0, Referenzfeld = 'EK', MengeArt = 3, MultiBelegModus = 0
-WHERE Kennzeichen = 'WE'
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, MengeArt, MultiBelegModus, OnlineAbfBelegModus, OnlineAbfBelegModusTage, Referenzfeld)
+VALUES ('AEK', 'Wareneingang Abf', -1, 1, -1, -1, 3, 0, 1, 0, 'EK')
 GO
--- Server event of WE on the quantity step: more than the 10 pieces a delivery may hold is refused.
+-- Server event of AEK on the quantity step: more than the 10 pieces a delivery may hold is refused.
 CREATE PROCEDURE abaspAbfMengePruefen @Artikelnummer varchar(255), @Input varchar(50)
 AS
 SELECT 2 AS Type, 'Menge ' + @Input + ' zu groß für ' + @Artikelnummer AS Message WHERE CAST(@Input AS decimal(18,3)) > 10
 GO
-INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'WE', 2, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
+INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'AEK', 1, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
 GO
 -- Picking ("Kommissionierung", VK) of sales process 9602: customer D-ABF1 ordered 3 x ABF-1 (order 96020), picked
--- from bin ABF-01 (20 in stock; more than the stock is refused). Document type AVK stands in no tile group (not on mde1's
--- list); it is opened as a favourite tap opens it.
+-- from bin ABF-01 (20 in stock; type AVK refuses more than the stock).
 INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9601, 9601, 'ABF-1', 0, NULL, 20)
 GO
 INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, LieferOrt) VALUES (9602, 1, 'Kunde Abf', 'Flensburg')
@@ -62,7 +62,7 @@ VALUES ('AVK', 'Kommissionierung', -1, -1, -1, -1, NULL, 3, 0, 1, 0, 'VK', -1, 2
 GO
 -- Goods receipt against a target document the ERP put into abaMdeBelege (local source, OnlineAbfBelegModus 0):
 -- document 9603 of supplier K-ABF1 expects 6 x ABF-1 on ABF-01. Type AWE locks the document while it is worked
--- on and takes its next position from the server's route (property 10027). Not in a tile group, as AVK.
+-- on and takes its next position from the server's route (property 10027).
 CREATE VIEW abavwAbfSollBelege AS
 SELECT b.Mandant, b.MachineID, b.SessionID, b.MdeBelID, b.MdeBelegkennzeichen, b.InBearbeitung, b.Standort, b.Liefertermin,
        b.ReferenzBelID, b.FarbeIdHex, b.Matchcode AS Feld1, b.Referenznummer AS Feld2, b.Empfaenger AS Feld3
