@@ -74,7 +74,7 @@ namespace MdeNextApp.Tests
             // the captured quantity stands in the scanned-positions table until the ERP books the document
             Assert.Equal(8m, server.QuerySingle<decimal>("select MengeBasis from abaTmpMDEGescanntePositionen where MdeBelID = @id", new { id = (long)beleg.MdeBelID }));
         }
-    
+
         [Fact]
         public async Task PickingOfASalesProcessTakesTheOpenQuantityFromTheBin()
         {
@@ -100,18 +100,24 @@ namespace MdeNextApp.Tests
                 + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id", new { id = (long)beleg.MdeBelID });
             Assert.Equal((3m, 9601L, 960201L), ((decimal)pos.Menge, (long)pos.LagerPlatzID, (long)pos.ReferenzBelPosID));
         }
-    
-        [Fact]
-        public async Task GoodsReceiptAgainstATargetDocumentLocksItAndFollowsTheServersRoute()
+
+        // Type AWE: the list of target documents, a tap on 9603, the start bin of the route.
+        async Task OpenTargetDocument9603()
         {
             var types = await app.WaitFor<BelegartPage>();
             types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AWE" });
             var list = (SelectItemBaseViewModel<MdeBelegListItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
             await Task.Delay(500);
-            list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));   // a tap on the target document
-            var lp = (LpViewModel)(await app.WaitFor<LpSelectPage>()).BindingContext;   // the start bin of the route
+            list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));
+            var lp = (LpViewModel)(await app.WaitFor<LpSelectPage>()).BindingContext;
             lp.Kurzbezeichnung = "ABF-01";
             await lp.SubmitLagerplatzCommand.ExecuteAsync();
+        }
+
+        [Fact]
+        public async Task GoodsReceiptAgainstATargetDocumentLocksItAndFollowsTheServersRoute()
+        {
+            await OpenTargetDocument9603();
             var page = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
             await Task.Delay(1500);
 
@@ -127,18 +133,11 @@ namespace MdeNextApp.Tests
                 + "where b.MachineID = 'HEADLESS-01' and b.ReferenzMdeBelId = 9603");
             Assert.Equal((6m, 1L), ((decimal)pos.Menge, (long)pos.SollbelegBelPosId));
         }
-    
+
         [Fact]
         public async Task CancellingACaptureReleasesTheTargetDocumentAndDropsItsScannedPositions()
         {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AWE" });
-            var list = (SelectItemBaseViewModel<MdeBelegListItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(500);
-            list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));
-            var lp = (LpViewModel)(await app.WaitFor<LpSelectPage>()).BindingContext;
-            lp.Kurzbezeichnung = "ABF-01";
-            await lp.SubmitLagerplatzCommand.ExecuteAsync();
+            await OpenTargetDocument9603();
             var vm = await Capture("ABF-01", "ABF-1", "4");
             var mdeBelId = vm.MdeBuilder.MdeBeleg.MdeBelID;
             using var server = app.Server();
