@@ -37,7 +37,7 @@ GO
 INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'AEK', 1, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
 GO
 -- Picking ("Kommissionierung", VK) of sales process 9602: customer D-ABF1 ordered 3 x ABF-1 (order 96020), picked
--- from bin ABF-01 (20 in stock; type AVK refuses more than the stock).
+-- from bin ABF-01 (20 in stock; type AVK refuses more than the stock and reads the reservations, property 10008).
 INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9601, 9601, 'ABF-1', 0, NULL, 20)
 GO
 INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, LieferOrt) VALUES (9602, 1, 'Kunde Abf', 'Flensburg')
@@ -59,6 +59,8 @@ INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUE
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, OnlineAbfBelegModus, OnlineAbfBelegModusTage, Referenzfeld, IstKommissionierung, IstLagerbestandPruefen)
 VALUES ('AVK', 'Kommissionierung', -1, -1, -1, -1, NULL, 3, 0, 1, 0, 'VK', -1, 2)
+GO
+INSERT INTO abaEigenschaften (Mandant, Typ, Eigenschaft, Bereich, Wert) VALUES (1, 0, 10008, 'AVK', '1')
 GO
 -- Goods receipt against a target document the ERP put into abaMdeBelege (local source, OnlineAbfBelegModus 0):
 -- document 9603 of supplier K-ABF1 expects 6 x ABF-1 on ABF-01. Type AWE locks the document while it is worked
