@@ -46,7 +46,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task GoodsReceiptAgainstAPurchaseProcessIsCapturedAndSaved()
         {
-            await app.OpenBelegart("WE");
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AEK" });   // as a favourite tap: the handler loads the type by its Kennzeichen
             var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
             vorgang.VorgangCaption = "9601";   // the process number, as scanned from the delivery note
             await vorgang.SetCommand.ExecuteAsync();
@@ -65,7 +66,7 @@ namespace MdeNextApp.Tests
             await Save(vm);
 
             using var server = app.Server();
-            var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'WE'");
+            var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'AEK'");
             Assert.Equal((9601L, "K-ABF1", "EK"), ((long)beleg.VorgangID, (string)beleg.Empfaenger, (string)beleg.ReferenzTyp));
             var pos = server.QuerySingle("select p.Menge, p.LagerPlatzID, r.VorPosID, r.ReferenzBelPosID from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenz r "
                 + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id and p.Artikelnummer = 'ABF-1'", new { id = (long)beleg.MdeBelID });
@@ -73,12 +74,12 @@ namespace MdeNextApp.Tests
             // the captured quantity stands in the scanned-positions table until the ERP books the document
             Assert.Equal(8m, server.QuerySingle<decimal>("select MengeBasis from abaTmpMDEGescanntePositionen where MdeBelID = @id", new { id = (long)beleg.MdeBelID }));
         }
-    
+
         [Fact]
         public async Task PickingOfASalesProcessTakesTheOpenQuantityFromTheBin()
         {
             var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AVK" });   // as a favourite tap: the handler loads the type by its Kennzeichen
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AVK" });
             var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
             vorgang.VorgangCaption = "9602";
             await vorgang.SetCommand.ExecuteAsync();
@@ -98,6 +99,58 @@ namespace MdeNextApp.Tests
             var pos = server.QuerySingle("select p.Menge, p.LagerPlatzID, r.ReferenzBelPosID from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenz r "
                 + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where p.MdeBelID = @id", new { id = (long)beleg.MdeBelID });
             Assert.Equal((3m, 9601L, 960201L), ((decimal)pos.Menge, (long)pos.LagerPlatzID, (long)pos.ReferenzBelPosID));
+        }
+
+        // Type AWE: the list of target documents, a tap on 9603, the start bin of the route.
+        async Task OpenTargetDocument9603()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AWE" });
+            var list = (SelectItemBaseViewModel<MdeBelegListItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(500);
+            list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));
+            var lp = (LpViewModel)(await app.WaitFor<LpSelectPage>()).BindingContext;
+            lp.Kurzbezeichnung = "ABF-01";
+            await lp.SubmitLagerplatzCommand.ExecuteAsync();
+        }
+
+        [Fact]
+        public async Task GoodsReceiptAgainstATargetDocumentLocksItAndFollowsTheServersRoute()
+        {
+            await OpenTargetDocument9603();
+            var page = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+
+            using var server = app.Server();
+            const string target = "select InBearbeitung, IstBearbeitet from abaMdeBelege where MachineID = 'SERVER' and MdeBelID = 9603";
+            Assert.Equal("mde1", server.QuerySingle(target).InBearbeitung);   // locked for the user while captured
+            Assert.Equal((1, 9601), (page.MdeBelegPosition.SollBelegPosition.MdeBelPosID, page.MdeBelegPosition.LagerPlatzID));   // the route's next position
+            await Save(await Capture("ABF-01", "ABF-1", "6"));
+
+            var after = server.QuerySingle(target);
+            Assert.Equal((null, -1L), ((string)after.InBearbeitung, (long)after.IstBearbeitet));   // released, marked as worked on
+            var pos = server.QuerySingle("select p.Menge, p.SollbelegBelPosId from abaMdeBelegePositionen p join abaMdeBelege b on b.MachineID = p.MachineID and b.MdeBelID = p.MdeBelID "
+                + "where b.MachineID = 'HEADLESS-01' and b.ReferenzMdeBelId = 9603");
+            Assert.Equal((6m, 1L), ((decimal)pos.Menge, (long)pos.SollbelegBelPosId));
+        }
+
+        [Fact]
+        public async Task CancellingACaptureReleasesTheTargetDocumentAndDropsItsScannedPositions()
+        {
+            await OpenTargetDocument9603();
+            var vm = await Capture("ABF-01", "ABF-1", "4");
+            var mdeBelId = vm.MdeBuilder.MdeBeleg.MdeBelID;
+            using var server = app.Server();
+            const string scanned = "select count(*) from abaTmpMDEGescanntePositionen where MachineID = 'HEADLESS-01' and MdeBelID = @mdeBelId";
+            Assert.Equal(1, server.QuerySingle<int>(scanned, new { mdeBelId }));
+
+            app.Top.SendBackButtonPressed();   // the device's back key; the app asks before it drops the captured position
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+            await Task.Delay(500);
+
+            Assert.Equal(0, server.QuerySingle<int>(scanned, new { mdeBelId }));
+            Assert.Null(server.QuerySingle<string>("select InBearbeitung from abaMdeBelege where MachineID = 'SERVER' and MdeBelID = 9603"));
         }
     }
 }

@@ -1,3 +1,4 @@
+using System.Collections;
 using System.Linq;
 using System.Threading.Tasks;
 using belnetor.Mde.Next.Builders;
@@ -15,21 +16,42 @@ namespace MdeNextApp.Tests
     [Collection("app")]
     public class PpsJobTests(AppFixture app)
     {
-        // Opens a production document type from the favourites, as a person taps it there.
+        BelegartPage started;
+
+        // The worker moves to a workstation (menu), then back to the document areas, which open its document types anew.
+        async Task AtWorkstation(string arbeitsplatz)
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            var choose = ((MainFlyoutPage)app.App.MainPage).ChangeArbeitsplatz_ClickedAsync();
+            var list = (await app.WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
+            list.SelectedItem = ((IEnumerable)list.ItemsSource).Cast<MdeArbeitsplatzItem>().Single(a => a.Arbeitsplatz == arbeitsplatz);
+            await choose;
+            await types.Navigation.PopAsync();
+            await Reopened(types);
+        }
+
+        // The document-type page opened anew by the document areas (after a workflow closed it, or after a change of workstation).
+        async Task Reopened(BelegartPage old)
+        {
+            for (var i = 0; i < 100 && (app.Top == old || !(app.Top is BelegartPage)); i++)
+                await Task.Delay(100);
+            Assert.True(app.Top is BelegartPage && app.Top != old);
+        }
+
+        // Opens a production document type at the production workstation.
         async Task<FaViewModel> OpenPps(string kennzeichen)
         {
-            await ((MainFlyoutPage)app.App.MainPage).Favourites_ClickedAsync();
+            await AtWorkstation("PPS1");
+            started = await app.WaitFor<BelegartPage>();
             await app.OpenBelegart(kennzeichen);
             return (FaViewModel)(await app.WaitFor<FaSelectPage>()).BindingContext;
         }
 
-        // Back from the favourites to the document-type page.
-        async Task Leave()
-        {
-            var favourites = await app.WaitFor<BelegartPage>();
-            await favourites.Navigation.PopAsync();
-            await app.WaitFor<BelegartPage>();
-        }
+        // A finished workflow closes the document-type page it was started from; the areas open it anew.
+        Task Finished() => Reopened(started);
+
+        // Back at AP1, where the other jobs run.
+        Task Back() => AtWorkstation("AP1");
 
         async Task<PositionErfassungViewModel> Capture()
         {
@@ -60,7 +82,7 @@ namespace MdeNextApp.Tests
             + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = @kz";
 
         [Fact]
-        public async Task OutputIsReportedAgainstTheProductionOrderAndSavedOnTheServer()
+        public async Task OutputIsReportedAgainstTheOrderSavedOnTheServerAndTheNextDocumentKeepsTheOrder()
         {
             var fa = await OpenPps("PPSF");
             fa.SelectFaBelegCommand.Execute(null);   // the order list (search icon), narrowed to the typed number
@@ -82,12 +104,19 @@ namespace MdeNextApp.Tests
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
+            // the type keeps the order (MultiBelegModus 2): the next document opens on 9201 at once
+            var next = app.Top;
+            for (var i = 0; i < 50 && !(next is ErfassungPositionenPage && next.BindingContext != vm); i++) { await Task.Delay(100); next = app.Top; }
+            Assert.Equal("9201·FA Rahmen", ((PositionErfassungViewModel)next.BindingContext).TitleCaption2);
+            next.SendBackButtonPressed();
+            await Finished();
+            await Back();
 
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "PPSF" });
             Assert.Equal((9201L, "PPS-F1", 4m, 9101L), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge, (long)pos.LagerPlatzID));
         }
+
         [Fact]
         public async Task MaterialIssueSuggestsTheOpenQuantityOfTheOrderPosition()
         {
@@ -105,14 +134,16 @@ namespace MdeNextApp.Tests
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
+            await Finished();
+            await Back();
 
             Assert.Equal("34", suggested);
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "PPSM" });
             Assert.Equal((9201L, "PPS-M1", 34m), ((long)pos.FaBelID, (string)pos.Artikelnummer, (decimal)pos.Menge));
         }
-            [Fact]
+
+        [Fact]
         public async Task OnlineProductionStartIsRecordedWithItsTargetBin()
         {
             var fa = await OpenPps("PPSO");
@@ -144,14 +175,16 @@ namespace MdeNextApp.Tests
             }
             await Task.Delay(1000);
             await Save(vm);
-            await Leave();
+            await Finished();
+            await Back();
 
             using var server = app.Server();
             var rows = server.Query("select p.PosType, p.Artikelnummer, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID "
                 + "and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = 'PPSO' and b.FaBelID = 9201 order by p.MdeBelPosID").Select(r => $"{r.PosType} {r.Artikelnummer} {r.LagerPlatzID}");
             Assert.Equal(new[] { "1 PPS-M1 9101", "3001  9101" }, rows);
         }
-            [Fact]
+
+        [Fact]
         public async Task AnOrderNotYetReleasedIsRefused()
         {
             var fa = await OpenPps("PPSF");
@@ -161,9 +194,10 @@ namespace MdeNextApp.Tests
 
             var page = Assert.IsType<FaSelectPage>(app.Top);   // still choosing: the order is not taken
             Assert.Equal(9202, fa.FaBelegItem.BelId);
-            page.SendBackButtonPressed();
+            page.SendBackButtonPressed();   // the order choice is given up
             await Task.Delay(500);
-            await Leave();
+            Assert.Same(started, app.Top);
+            await Back();
         }
 
         [Fact]
