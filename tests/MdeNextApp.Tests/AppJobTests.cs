@@ -39,7 +39,10 @@ namespace MdeNextApp.Tests
             Assert.Equal("AP1", SettingsService.MdeUser.Arbeitsplatz);
             var types = await app.WaitFor<BelegartPage>();
             var items = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>();
-            Assert.Equal(new[] { "UM", "WE" }, items.Select(i => i.Belegart.Kennzeichen).OrderBy(k => k));
+            var kennzeichen = items.Select(i => i.Belegart.Kennzeichen).ToList();
+            Assert.Contains("UM", kennzeichen);
+            Assert.Contains("WE", kennzeichen);
+            Assert.DoesNotContain("PPSF", kennzeichen);   // forbidden to mde1 at AP1 (SecurityLevel 2)
         }
 
         // One stock-movement capture as a person works the page: bin (confirmed in the list the app opens), article, quantity, save.

@@ -209,7 +209,7 @@ namespace MdeNextApp.Tests
             using var server = app.Server();
             var pos = server.Query<(string, decimal, long)>("select p.Artikelnummer, p.Menge, p.LagerPlatzID from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
                 + "where b.MdeBelegkennzeichen = 'EXM' and p.MachineID = 'HEADLESS-01' order by p.Artikelnummer");
-            Assert.Equal(new[] { ("EX-1", 97m, 9101L), ("EX-2", 98m, 9101L) }, pos);
+            Assert.Equal(new[] { ("EX-1", 97m, 6101L), ("EX-2", 98m, 6101L) }, pos);
         }
 }
 }

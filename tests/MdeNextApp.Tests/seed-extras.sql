@@ -16,7 +16,7 @@ VALUES ('EX-1', 1, 'Extras Mutter M6', 'EXTRAS MUTTER', 'Stk', 'Stk', 'Stk', 0, 
 GO
 INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('EX-1', 1, 0, '4000000009101')
 GO
-INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9101, 1, 'HL', 'EX-01', 'Extras 01', 0)
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (6101, 1, 'HL', 'EX-01', 'Extras 01', 0)
 GO
 -- A plain stock-movement type EXP and a second article EX-2 (position list, details, article search).
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus)
@@ -32,7 +32,7 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ArtikelZuLagerplatzModus)
 VALUES ('EXM', 'Extras Mehrfachwahl', -1, 1, 0, -1, NULL, 3, 0, 1)
 GO
-INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9101, 9101, 'EX-1', 0, NULL, 10)
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 6101, 6101, 'EX-1', 0, NULL, 10)
 GO
-INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 9102, 9101, 'EX-2', 0, NULL, 20)
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 6102, 6101, 'EX-2', 0, NULL, 20)
 GO
