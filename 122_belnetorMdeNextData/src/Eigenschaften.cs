@@ -451,7 +451,7 @@ namespace belnetor.Mde.Next.Data
         Eingabe = EmpfaengerArtikelnummer,
         Position = SubmitMenge,
         PositionFuellen = SubmitMenge,
-        PositionsEingabe = SubmitMenge,
+        PositionsEingabe = EmpfaengerArtikelnummer,
         ManuelleErfassung = Manual
     } 
 

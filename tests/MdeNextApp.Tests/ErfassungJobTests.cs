@@ -22,7 +22,7 @@ namespace MdeNextApp.Tests
     {
         // Opens document type kz (tapped as on the document-type page: the tap reloads the type by its Kennzeichen)
         // and captures bin, article and quantity on the capture page.
-        async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge)
+        async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge, Func<Task> afterArticle = null)
         {
             var types = await app.WaitFor<BelegartPage>();
             types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kz });
@@ -37,6 +37,7 @@ namespace MdeNextApp.Tests
             await Task.Delay(500);
             vm.VENummer = vm.VENummerScanned = article;
             vm.SubmitArtikelCommand.Execute(null);
+            if (afterArticle != null) await afterArticle();
             await Task.Delay(1000);
             vm.Menge = menge;
             vm.HandleMengeInputCommand.Execute(null);
@@ -44,12 +45,24 @@ namespace MdeNextApp.Tests
             return vm;
         }
 
+        // Types a value into the only field of the user-fields page and confirms it.
+        async Task FillUserField(string value)
+        {
+            var fields = await app.WaitFor<UserFieldsPage>();
+            var entry = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
+            entry.Text = value;
+            entry.SubmitCommand.Execute(null);
+            await Task.Delay(500);
+            fields.SubmitCommand.Execute(null);
+        }
+
         static readonly byte[] Png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==");
 
         [Fact]
         public async Task DocumentKeepsPhotoMemoUserFieldAndSignature()
         {
-            var vm = await Capture("EXS", "EX-01", "EX-1", "91");
+            // the type asks for the position's user field when the article is entered
+            var vm = await Capture("EXS", "EX-01", "EX-1", "91", async () => await FillUserField("Ecke beschädigt"));
 
             // photos: the camera icon on the photo page takes two, the second is opened and deleted
             var photo = Path.Combine(app.DataDir, "ex-photo.png");
@@ -85,12 +98,7 @@ namespace MdeNextApp.Tests
             // save: the type asks for its header user field, then for the signature
             vm.SaveBelegCommand.Execute(null);
             await AppFixture.ConfirmYes();
-            var fields = await app.WaitFor<UserFieldsPage>();
-            var entry = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
-            entry.Text = "LS-4711";
-            entry.SubmitCommand.Execute(null);
-            await Task.Delay(500);
-            fields.SubmitCommand.Execute(null);
+            await FillUserField("LS-4711");
             var sign = await app.WaitFor<SignaturePadPage>();
             sign.UnterschriftKlartext = "M. Muster";
             sign.FindByName<SignaturePad.Forms.SignaturePadView>("signatureView").AddStroke(new[] { new Point(1, 1), new Point(20, 8), new Point(40, 2) });
@@ -101,6 +109,7 @@ namespace MdeNextApp.Tests
             using var server = app.Server();
             var beleg = server.QuerySingle("select MdeBelID, SessionID, Memo, USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXS' and MachineID = 'HEADLESS-01'");
             Assert.Equal(("Karton beschädigt", "LS-4711"), ((string)beleg.Memo, (string)beleg.USER_EXLieferschein));
+            Assert.Equal("Ecke beschädigt", server.QuerySingle<string>("select USER_EXHinweis from abaMdeBelegePositionen where MdeBelID = @id and MachineID = 'HEADLESS-01'", new { id = (long)beleg.MdeBelID }));
             var bilder = server.Query("select Bild, BildTyp, BildText from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by Id", new { id = (long)beleg.MdeBelID }).ToList();
             Assert.Equal(2, bilder.Count);
             Assert.Equal(Png, (byte[])bilder[0].Bild);
@@ -109,7 +118,7 @@ namespace MdeNextApp.Tests
         }
     
         [Fact]
-        public async Task PositionsAreSearchedListedDeletedAndDetailed()
+        public async Task ArticleSearchPositionListDetailsAndHeaderInfo()
         {
             // first position: EX-1 scanned; second: the article picked from the search list
             var vm = await Capture("EXP", "EX-01", "EX-1", "93");
@@ -160,11 +169,21 @@ namespace MdeNextApp.Tests
             details.SubmitCommand.Execute(null);
             await app.WaitFor<ErfassungPositionenPage>();
 
+            // header info of a purchase-referring document: its user field
+            vm.ShowMdeBelegKopfInfoCommand.Execute(null);
+            var kopf = await app.WaitFor<BelegKopfInfoPage>();
+            await Task.Delay(300);
+            var lieferschein = kopf.FindByName<StackLayout>("UserFieldsStack").Children.OfType<IconedEntry>().Single();
+            lieferschein.Text = "LS-0815";
+            kopf.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
             vm.SaveBelegCommand.Execute(null);
             await AppFixture.ConfirmYes();
             await app.WaitFor<BelegartPage>();
             await Task.Delay(500);
             using var server = app.Server();
+            Assert.Equal("LS-0815", server.QuerySingle<string>("select USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXP' and MachineID = 'HEADLESS-01'"));
             var pos = server.Query("select p.Artikelnummer, p.Menge, p.Memo from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
                 + "where b.MdeBelegkennzeichen = 'EXP' and p.MachineID = 'HEADLESS-01'").Single();
             Assert.Equal(("EX-1", 93m, "Ecke oben"), ((string)pos.Artikelnummer, (decimal)pos.Menge, (string)pos.Memo));

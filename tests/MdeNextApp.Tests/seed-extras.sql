@@ -11,6 +11,13 @@ ALTER TABLE abaMdeBelege ADD USER_EXLieferschein varchar(255) NULL
 GO
 INSERT INTO abaMdeBelegartenUserFields (Mandant, Kennzeichen, Class, Field, Aktiv, Sortierung, AnzeigeModus, AnzahlZeilen) VALUES (1, 'EXS', 'MDE-Beleg', 'USER_EXLieferschein', -1, 1, 8, 1)
 GO
+-- and a position user field that EXS asks for when the article is entered
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('MDE-Belegposition', 'USER_EXHinweis', 10, 'Hinweis', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE abaMdeBelegePositionen ADD USER_EXHinweis varchar(255) NULL
+GO
+INSERT INTO abaMdeBelegartenUserFields (Mandant, Kennzeichen, Class, Field, Aktiv, Sortierung, AnzeigeModus, AnzahlZeilen) VALUES (1, 'EXS', 'MDE-Belegposition', 'USER_EXHinweis', -1, 1, 2, 1)
+GO
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Aktiv, Artikelgruppe, Lagerfuehrung)
 VALUES ('EX-1', 1, 'Extras Mutter M6', 'EXTRAS MUTTER', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, 'KLEIN', -1)
 GO
@@ -18,9 +25,12 @@ INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANN
 GO
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (9101, 1, 'HL', 'EX-01', 'Extras 01', 0)
 GO
--- A plain stock-movement type EXP and a second article EX-2 (position list, details, article search).
-INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus)
-VALUES ('EXP', 'Extras Positionen', -1, 1, 0, -1, NULL, 3, 0)
+-- A stock-movement type EXP referring to purchase documents (its header info shows the header user field) and a second
+-- article EX-2 (position list, details, article search, header info).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, Referenzfeld)
+VALUES ('EXP', 'Extras Positionen', -1, 1, 0, -1, NULL, 3, 0, 'EK')
+GO
+INSERT INTO abaMdeBelegartenUserFields (Mandant, Kennzeichen, Class, Field, Aktiv, Sortierung, AnzeigeModus, AnzahlZeilen) VALUES (1, 'EXP', 'MDE-Beleg', 'USER_EXLieferschein', -1, 1, 1, 1)
 GO
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Aktiv, Artikelgruppe, Lagerfuehrung)
 VALUES ('EX-2', 1, 'Extras Scheibe M6', 'EXTRAS SCHEIBE', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, 'KLEIN', -1)
