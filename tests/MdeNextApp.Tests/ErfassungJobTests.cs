@@ -61,32 +61,39 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task DocumentKeepsPhotoMemoUserFieldAndSignature()
         {
-            // the type asks for the position's user field when the article is entered
-            var vm = await Capture("EXS", "EX-01", "EX-1", "91", async () => await FillUserField("Ecke beschädigt"));
-
-            // photos: the camera icon on the photo page takes two, the second is opened and deleted
+            // the type asks for the position's user field when the article is entered; then, on the position tab of the
+            // photo page, the camera icon takes two photos, the second is opened and deleted
             var photo = Path.Combine(app.DataDir, "ex-photo.png");
             File.WriteAllBytes(photo, Png);
-            vm.ShowPhotoCommand.Execute(null);
-            var photos = await app.WaitFor<MdeBelegeBilderPage>();
-            await Task.Delay(300);
-            var grid = photos.FindByName<Grid>("picGrid");
-            var camera = grid.Children.OfType<Label>().Single();
-            for (var i = 0; i < 2; i++)
+            var vm = await Capture("EXS", "EX-01", "EX-1", "91", async () =>
             {
-                Xamarin.Essentials.Platform.Camera.Enqueue(photo);
-                ((TapGestureRecognizer)camera.GestureRecognizers.Single()).SendTapped(camera);
+                await FillUserField("Ecke beschädigt");
+                var erfassung = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+                await Task.Delay(500);
+                erfassung.ShowPhotoCommand.Execute(null);
+                var photos = await app.WaitFor<MdeBelegeBilderPage>();
                 await Task.Delay(300);
-            }
-            var second = ((Grid)grid.Children.Last()).Children.OfType<Image>().Single();
-            ((TapGestureRecognizer)second.GestureRecognizers.Single()).SendTapped(second);
-            var bild = await app.WaitFor<MdeBelegBildPage>();
-            bild.DeleteCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<MdeBelegeBilderPage>();
-            await Task.Delay(300);
-            photos.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
+                photos.SetModeCommand.Execute(BildMode.Position);
+                await Task.Delay(300);
+                var grid = photos.FindByName<Grid>("picGrid");
+                var camera = grid.Children.OfType<Label>().Single();
+                for (var i = 0; i < 2; i++)
+                {
+                    Xamarin.Essentials.Platform.Camera.Enqueue(photo);
+                    ((TapGestureRecognizer)camera.GestureRecognizers.Single()).SendTapped(camera);
+                    await Task.Delay(300);
+                }
+                var second = ((Grid)grid.Children.Last()).Children.OfType<Image>().Single();
+                ((TapGestureRecognizer)second.GestureRecognizers.Single()).SendTapped(second);
+                var bild = await app.WaitFor<MdeBelegBildPage>();
+                bild.DeleteCommand.Execute(null);
+                await AppFixture.ConfirmYes();
+                await app.WaitFor<MdeBelegeBilderPage>();
+                await Task.Delay(300);
+                Assert.Equal((1, 0), (erfassung.MdeBelegPosition.Bilder.Count, erfassung.MdeBuilder.MdeBeleg.Bilder.Count));
+                photos.SubmitCommand.Execute(null);
+                await app.WaitFor<ErfassungPositionenPage>();
+            });
 
             // memo of the document
             vm.ShowMdeBelegKopfInfoCommand.Execute(null);
@@ -110,11 +117,12 @@ namespace MdeNextApp.Tests
             var beleg = server.QuerySingle("select MdeBelID, SessionID, Memo, USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXS' and MachineID = 'HEADLESS-01'");
             Assert.Equal(("Karton beschädigt", "LS-4711"), ((string)beleg.Memo, (string)beleg.USER_EXLieferschein));
             Assert.Equal("Ecke beschädigt", server.QuerySingle<string>("select USER_EXHinweis from abaMdeBelegePositionen where MdeBelID = @id and MachineID = 'HEADLESS-01'", new { id = (long)beleg.MdeBelID }));
-            var bilder = server.Query("select Bild, BildTyp, BildText from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by Id", new { id = (long)beleg.MdeBelID }).ToList();
+            var bilder = server.Query("select Bild, BildTyp, BildText, MdeBelPosID from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by coalesce(BildTyp, 0)", new { id = (long)beleg.MdeBelID }).ToList();
             Assert.Equal(2, bilder.Count);
-            Assert.Equal(Png, (byte[])bilder[0].Bild);
-            Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));
-            Assert.Equal(0x89, ((byte[])bilder[1].Bild)[0]);   // the signature as PNG
+            Assert.Equal(Png, (byte[])bilder[0].Bild);   // the position's photo
+            Assert.True(bilder[0].MdeBelPosID > 0L);
+            Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));   // the document's signature as PNG
+            Assert.Equal((0x89, 0L), (((byte[])bilder[1].Bild)[0], (long?)bilder[1].MdeBelPosID ?? 0L));
         }
     
         [Fact]
@@ -161,6 +169,19 @@ namespace MdeNextApp.Tests
             await Task.Delay(500);
             vm.ShowPositionInfoCommand.Execute(null);
             var details = await app.WaitFor<BelegPositiondetailsPage>();
+            // the article's picture (a document of the ERP's collection folder) in the picture tab, opened by a tap
+            var picture = Path.Combine(app.DataDir, "ex-1.png");
+            File.WriteAllBytes(picture, Png);
+            using (var erp = app.Server())
+                erp.Execute("insert into ELBELORSammelmappen (Mandant, Typ, Schluessel, Schluessel2, Titel, Quelle) values (1, 2, 'EX-1', '0', 'Ansicht', @picture)", new { picture });
+            details.CurrentPage = details.FindByName<ContentPage>("PositionArtikelInfoArtikelBild");
+            var pictures = details.FindByName<Grid>("GridPictures");
+            for (var i = 0; i < 50 && pictures.Children.Count == 0; i++) await Task.Delay(100);
+            var image = ((Grid)pictures.Children.Single()).Children.OfType<Image>().Single();
+            ((TapGestureRecognizer)image.GestureRecognizers.Single()).SendTapped(image);
+            Assert.Equal("Ansicht", (await app.WaitFor<PicturePage>()).TitleCaption);
+            await app.Top.Navigation.PopAsync();
+            await app.WaitFor<BelegPositiondetailsPage>();
             var memo = details.FindByName<ContentPage>("PositionArtikelInfoMemo").BindingContext;   // the tab's view model is internal
             System.Reflection.PropertyInfo Prop(string name) => memo.GetType().GetProperty(name);
             ((System.Windows.Input.ICommand)Prop("SetMemoEditableCommand").GetValue(memo)).Execute(null);
