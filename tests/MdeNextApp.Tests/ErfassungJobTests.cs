@@ -142,8 +142,7 @@ namespace MdeNextApp.Tests
             await search.ItemSelectedCommand.ExecuteAsync();
             await app.WaitFor<ErfassungPositionenPage>();
             await Task.Delay(1000);
-            Assert.Equal("EX-2", vm.MdeBelegPosition.Artikelnummer);
-            vm.Menge = "95";
+            Assert.Equal(("EX-2", "95"), (vm.MdeBelegPosition.Artikelnummer, vm.Menge));   // suggested from the type's article list
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
 

@@ -27,8 +27,11 @@ INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung
 GO
 -- A stock-movement type EXP referring to purchase documents (its header info shows the header user field) and a second
 -- article EX-2 (position list, details, article search, header info).
-INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, Referenzfeld)
-VALUES ('EXP', 'Extras Positionen', -1, 1, 0, -1, NULL, 3, 0, 'EK')
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, Referenzfeld, MengenVorschlagModus)
+VALUES ('EXP', 'Extras Positionen', -1, 1, 0, -1, NULL, 3, 0, 'EK', 8)
+GO
+-- its article list suggests 95 of EX-2 (quantity suggestion from the type's articles, MengenVorschlagModus 8)
+INSERT INTO abaMdeBelegartenArtikel (ID, Mandant, Kennzeichen, Artikelnummer, AuspraegungID, Mengenvorschlag, Aktiv) VALUES (9101, 1, 'EXP', 'EX-2', 0, 95, -1)
 GO
 INSERT INTO abaMdeBelegartenUserFields (Mandant, Kennzeichen, Class, Field, Aktiv, Sortierung, AnzeigeModus, AnzahlZeilen) VALUES (1, 'EXP', 'MDE-Beleg', 'USER_EXLieferschein', -1, 1, 1, 1)
 GO
