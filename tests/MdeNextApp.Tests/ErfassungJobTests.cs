@@ -126,6 +126,24 @@ namespace MdeNextApp.Tests
         }
     
         [Fact]
+        public async Task CancelledSignatureLeavesTheDocumentUnsaved()
+        {
+            var vm = await Capture("EXS", "EX-01", "EX-2", "92", async () => await FillUserField("ohne"));
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await FillUserField("LS-0001");
+            (await app.WaitFor<SignaturePadPage>()).SendBackButtonPressed();
+
+            var page = await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            using (var server = app.Server())
+                Assert.Empty(server.Query("select 1 from abaMdeBelegePositionen where MachineID = 'HEADLESS-01' and Menge = 92"));
+            page.SendBackButtonPressed();   // the capture is given up
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        [Fact]
         public async Task ArticleSearchPositionListDetailsAndHeaderInfo()
         {
             // first position: EX-1 scanned; second: the article picked from the search list
