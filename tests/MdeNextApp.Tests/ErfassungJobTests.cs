@@ -67,7 +67,15 @@ namespace MdeNextApp.Tests
             File.WriteAllBytes(photo, Png);
             var vm = await Capture("EXS", "EX-01", "EX-1", "91", async () =>
             {
-                await FillUserField("Ecke beschädigt");
+                var fields = await app.WaitFor<UserFieldsPage>();
+                var hinweis = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
+                hinweis.RightIconTappedCommand.Execute(null);   // the field's list of values
+                var values = (ListViewWithFilterViewModel<string>)(await app.WaitFor<ListViewWithFilterPage>()).BindingContext;
+                values.SelectedObject = values.Items.Single(v => v == "Ecke beschädigt");
+                await values.ItemSelectedCommand.ExecuteAsync();
+                await app.WaitFor<UserFieldsPage>();
+                await Task.Delay(500);
+                fields.SubmitCommand.Execute(null);
                 var erfassung = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
                 await Task.Delay(500);
                 erfassung.ShowPhotoCommand.Execute(null);
@@ -128,7 +136,13 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task CancelledSignatureLeavesTheDocumentUnsaved()
         {
-            var vm = await Capture("EXS", "EX-01", "EX-2", "92", async () => await FillUserField("ohne"));
+            var vm = await Capture("EXS", "EX-01", "EX-2", "92", async () =>
+            {
+                await FillUserField("ohne");   // not in the field's list: refused
+                await Task.Delay(500);
+                Assert.IsType<UserFieldsPage>(app.Top);
+                await FillUserField("Nass");
+            });
             vm.SaveBelegCommand.Execute(null);
             await AppFixture.ConfirmYes();
             await FillUserField("LS-0001");

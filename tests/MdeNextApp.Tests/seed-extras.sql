@@ -11,8 +11,8 @@ ALTER TABLE abaMdeBelege ADD USER_EXLieferschein varchar(255) NULL
 GO
 INSERT INTO abaMdeBelegartenUserFields (Mandant, Kennzeichen, Class, Field, Aktiv, Sortierung, AnzeigeModus, AnzahlZeilen) VALUES (1, 'EXS', 'MDE-Beleg', 'USER_EXLieferschein', -1, 1, 8, 1)
 GO
--- and a position user field that EXS asks for when the article is entered
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('MDE-Belegposition', 'USER_EXHinweis', 10, 'Hinweis', 255, -1, 0, 0, 0)
+-- and a position user field with a list of values that EXS asks for when the article is entered
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode, ComboBoxSource) VALUES ('MDE-Belegposition', 'USER_EXHinweis', 10, 'Hinweis', 255, -1, 0, 0, 1, 'Ecke beschädigt;Nass')
 GO
 ALTER TABLE abaMdeBelegePositionen ADD USER_EXHinweis varchar(255) NULL
 GO
