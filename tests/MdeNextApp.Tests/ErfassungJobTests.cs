@@ -1,5 +1,4 @@
 using System;
-using System.Collections;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
@@ -22,7 +21,7 @@ namespace MdeNextApp.Tests
     {
         // Opens document type kz (tapped as on the document-type page: the tap reloads the type by its Kennzeichen)
         // and captures bin, article and quantity on the capture page.
-        async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge)
+        async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge, Func<Task> afterArticle = null)
         {
             var types = await app.WaitFor<BelegartPage>();
             types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kz });
@@ -37,6 +36,7 @@ namespace MdeNextApp.Tests
             await Task.Delay(500);
             vm.VENummer = vm.VENummerScanned = article;
             vm.SubmitArtikelCommand.Execute(null);
+            if (afterArticle != null) await afterArticle();
             await Task.Delay(1000);
             vm.Menge = menge;
             vm.HandleMengeInputCommand.Execute(null);
@@ -44,36 +44,63 @@ namespace MdeNextApp.Tests
             return vm;
         }
 
+        // Types a value into the only field of the user-fields page and confirms it.
+        async Task FillUserField(string value)
+        {
+            var fields = await app.WaitFor<UserFieldsPage>();
+            var entry = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
+            entry.Text = value;
+            entry.SubmitCommand.Execute(null);
+            await Task.Delay(500);
+            fields.SubmitCommand.Execute(null);
+        }
+
         static readonly byte[] Png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==");
 
         [Fact]
         public async Task DocumentKeepsPhotoMemoUserFieldAndSignature()
         {
-            var vm = await Capture("EXS", "EX-01", "EX-1", "91");
-
-            // photos: the camera icon on the photo page takes two, the second is opened and deleted
+            // the type asks for the position's user field when the article is entered; then, on the position tab of the
+            // photo page, the camera icon takes two photos, the second is opened and deleted
             var photo = Path.Combine(app.DataDir, "ex-photo.png");
             File.WriteAllBytes(photo, Png);
-            vm.ShowPhotoCommand.Execute(null);
-            var photos = await app.WaitFor<MdeBelegeBilderPage>();
-            await Task.Delay(300);
-            var grid = photos.FindByName<Grid>("picGrid");
-            var camera = grid.Children.OfType<Label>().Single();
-            for (var i = 0; i < 2; i++)
+            var vm = await Capture("EXS", "EX-01", "EX-1", "91", async () =>
             {
-                Xamarin.Essentials.Platform.Camera.Enqueue(photo);
-                ((TapGestureRecognizer)camera.GestureRecognizers.Single()).SendTapped(camera);
+                var fields = await app.WaitFor<UserFieldsPage>();
+                var hinweis = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
+                hinweis.RightIconTappedCommand.Execute(null);   // the field's list of values
+                var values = (ListViewWithFilterViewModel<string>)(await app.WaitFor<ListViewWithFilterPage>()).BindingContext;
+                values.SelectedObject = values.Items.Single(v => v == "Ecke beschädigt");
+                await values.ItemSelectedCommand.ExecuteAsync();
+                await app.WaitFor<UserFieldsPage>();
+                await Task.Delay(500);
+                fields.SubmitCommand.Execute(null);
+                var erfassung = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
+                await Task.Delay(500);
+                erfassung.ShowPhotoCommand.Execute(null);
+                var photos = await app.WaitFor<MdeBelegeBilderPage>();
                 await Task.Delay(300);
-            }
-            var second = ((Grid)grid.Children.Last()).Children.OfType<Image>().Single();
-            ((TapGestureRecognizer)second.GestureRecognizers.Single()).SendTapped(second);
-            var bild = await app.WaitFor<MdeBelegBildPage>();
-            bild.DeleteCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<MdeBelegeBilderPage>();
-            await Task.Delay(300);
-            photos.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
+                photos.SetModeCommand.Execute(BildMode.Position);
+                await Task.Delay(300);
+                var grid = photos.FindByName<Grid>("picGrid");
+                var camera = grid.Children.OfType<Label>().Single();
+                for (var i = 0; i < 2; i++)
+                {
+                    Xamarin.Essentials.Platform.Camera.Enqueue(photo);
+                    ((TapGestureRecognizer)camera.GestureRecognizers.Single()).SendTapped(camera);
+                    await Task.Delay(300);
+                }
+                var second = ((Grid)grid.Children.Last()).Children.OfType<Image>().Single();
+                ((TapGestureRecognizer)second.GestureRecognizers.Single()).SendTapped(second);
+                var bild = await app.WaitFor<MdeBelegBildPage>();
+                bild.DeleteCommand.Execute(null);
+                await AppFixture.ConfirmYes();
+                await app.WaitFor<MdeBelegeBilderPage>();
+                await Task.Delay(300);
+                Assert.Equal((1, 0), (erfassung.MdeBelegPosition.Bilder.Count, erfassung.MdeBuilder.MdeBeleg.Bilder.Count));
+                photos.SubmitCommand.Execute(null);
+                await app.WaitFor<ErfassungPositionenPage>();
+            });
 
             // memo of the document
             vm.ShowMdeBelegKopfInfoCommand.Execute(null);
@@ -85,12 +112,7 @@ namespace MdeNextApp.Tests
             // save: the type asks for its header user field, then for the signature
             vm.SaveBelegCommand.Execute(null);
             await AppFixture.ConfirmYes();
-            var fields = await app.WaitFor<UserFieldsPage>();
-            var entry = fields.FindByName<StackLayout>("UserStack").Children.OfType<IconedEntry>().Single();
-            entry.Text = "LS-4711";
-            entry.SubmitCommand.Execute(null);
-            await Task.Delay(500);
-            fields.SubmitCommand.Execute(null);
+            await FillUserField("LS-4711");
             var sign = await app.WaitFor<SignaturePadPage>();
             sign.UnterschriftKlartext = "M. Muster";
             sign.FindByName<SignaturePad.Forms.SignaturePadView>("signatureView").AddStroke(new[] { new Point(1, 1), new Point(20, 8), new Point(40, 2) });
@@ -101,15 +123,41 @@ namespace MdeNextApp.Tests
             using var server = app.Server();
             var beleg = server.QuerySingle("select MdeBelID, SessionID, Memo, USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXS' and MachineID = 'HEADLESS-01'");
             Assert.Equal(("Karton beschädigt", "LS-4711"), ((string)beleg.Memo, (string)beleg.USER_EXLieferschein));
-            var bilder = server.Query("select Bild, BildTyp, BildText from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by Id", new { id = (long)beleg.MdeBelID }).ToList();
+            Assert.Equal("Ecke beschädigt", server.QuerySingle<string>("select USER_EXHinweis from abaMdeBelegePositionen where MdeBelID = @id and MachineID = 'HEADLESS-01'", new { id = (long)beleg.MdeBelID }));
+            var bilder = server.Query("select Bild, BildTyp, BildText, MdeBelPosID from abaMdeBelegeBilder where MdeBelID = @id and MachineID = 'HEADLESS-01' order by coalesce(BildTyp, 0)", new { id = (long)beleg.MdeBelID }).ToList();
             Assert.Equal(2, bilder.Count);
-            Assert.Equal(Png, (byte[])bilder[0].Bild);
-            Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));
-            Assert.Equal(0x89, ((byte[])bilder[1].Bild)[0]);   // the signature as PNG
+            Assert.Equal(Png, (byte[])bilder[0].Bild);   // the position's photo
+            Assert.True(bilder[0].MdeBelPosID > 0L);
+            Assert.Equal((1L, "M. Muster"), ((long)bilder[1].BildTyp, (string)bilder[1].BildText));   // the document's signature as PNG
+            Assert.Equal((0x89, 0L), (((byte[])bilder[1].Bild)[0], (long?)bilder[1].MdeBelPosID ?? 0L));
         }
     
         [Fact]
-        public async Task PositionsAreSearchedListedDeletedAndDetailed()
+        public async Task CancelledSignatureLeavesTheDocumentUnsaved()
+        {
+            var vm = await Capture("EXS", "EX-01", "EX-2", "92", async () =>
+            {
+                await FillUserField("ohne");   // not in the field's list: refused
+                await Task.Delay(500);
+                Assert.IsType<UserFieldsPage>(app.Top);
+                await FillUserField("Nass");
+            });
+            vm.SaveBelegCommand.Execute(null);
+            await AppFixture.ConfirmYes();
+            await FillUserField("LS-0001");
+            (await app.WaitFor<SignaturePadPage>()).SendBackButtonPressed();
+
+            var page = await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            using (var server = app.Server())
+                Assert.Empty(server.Query("select 1 from abaMdeBelegePositionen where MachineID = 'HEADLESS-01' and Menge = 92"));
+            page.SendBackButtonPressed();   // the capture is given up
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        [Fact]
+        public async Task ArticleSearchPositionListDetailsAndHeaderInfo()
         {
             // first position: EX-1 scanned; second: the article picked from the search list
             var vm = await Capture("EXP", "EX-01", "EX-1", "93");
@@ -125,8 +173,7 @@ namespace MdeNextApp.Tests
             await search.ItemSelectedCommand.ExecuteAsync();
             await app.WaitFor<ErfassungPositionenPage>();
             await Task.Delay(1000);
-            Assert.Equal("EX-2", vm.MdeBelegPosition.Artikelnummer);
-            vm.Menge = "95";
+            Assert.Equal(("EX-2", "95"), (vm.MdeBelegPosition.Artikelnummer, vm.Menge));   // suggested from the type's article list
             vm.HandleMengeInputCommand.Execute(null);
             await Task.Delay(1000);
 
@@ -152,6 +199,19 @@ namespace MdeNextApp.Tests
             await Task.Delay(500);
             vm.ShowPositionInfoCommand.Execute(null);
             var details = await app.WaitFor<BelegPositiondetailsPage>();
+            // the article's picture (a document of the ERP's collection folder) in the picture tab, opened by a tap
+            var picture = Path.Combine(app.DataDir, "ex-1.png");
+            File.WriteAllBytes(picture, Png);
+            using (var erp = app.Server())
+                erp.Execute("insert into ELBELORSammelmappen (Mandant, Typ, Schluessel, Schluessel2, Titel, Quelle) values (1, 2, 'EX-1', '0', 'Ansicht', @picture)", new { picture });
+            details.CurrentPage = details.FindByName<ContentPage>("PositionArtikelInfoArtikelBild");
+            var pictures = details.FindByName<Grid>("GridPictures");
+            for (var i = 0; i < 50 && pictures.Children.Count == 0; i++) await Task.Delay(100);
+            var image = ((Grid)pictures.Children.Single()).Children.OfType<Image>().Single();
+            ((TapGestureRecognizer)image.GestureRecognizers.Single()).SendTapped(image);
+            Assert.Equal("Ansicht", (await app.WaitFor<PicturePage>()).TitleCaption);
+            await app.Top.Navigation.PopAsync();
+            await app.WaitFor<BelegPositiondetailsPage>();
             var memo = details.FindByName<ContentPage>("PositionArtikelInfoMemo").BindingContext;   // the tab's view model is internal
             System.Reflection.PropertyInfo Prop(string name) => memo.GetType().GetProperty(name);
             ((System.Windows.Input.ICommand)Prop("SetMemoEditableCommand").GetValue(memo)).Execute(null);
@@ -160,11 +220,21 @@ namespace MdeNextApp.Tests
             details.SubmitCommand.Execute(null);
             await app.WaitFor<ErfassungPositionenPage>();
 
+            // header info of a purchase-referring document: its user field
+            vm.ShowMdeBelegKopfInfoCommand.Execute(null);
+            var kopf = await app.WaitFor<BelegKopfInfoPage>();
+            await Task.Delay(300);
+            var lieferschein = kopf.FindByName<StackLayout>("UserFieldsStack").Children.OfType<IconedEntry>().Single();
+            lieferschein.Text = "LS-0815";
+            kopf.SubmitCommand.Execute(null);
+            await app.WaitFor<ErfassungPositionenPage>();
+
             vm.SaveBelegCommand.Execute(null);
             await AppFixture.ConfirmYes();
             await app.WaitFor<BelegartPage>();
             await Task.Delay(500);
             using var server = app.Server();
+            Assert.Equal("LS-0815", server.QuerySingle<string>("select USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXP' and MachineID = 'HEADLESS-01'"));
             var pos = server.Query("select p.Artikelnummer, p.Menge, p.Memo from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
                 + "where b.MdeBelegkennzeichen = 'EXP' and p.MachineID = 'HEADLESS-01'").Single();
             Assert.Equal(("EX-1", 93m, "Ecke oben"), ((string)pos.Artikelnummer, (decimal)pos.Menge, (string)pos.Memo));
