@@ -135,5 +135,32 @@ namespace MdeNextApp.Tests
                 + "on p.MachineID = s.MachineID and p.MdeBelID = s.MdeBelID and p.MdeBelPosID = s.MdeBelPosID where p.Artikelnummer = 'SUB-SN' order by 1");
             Assert.Equal(new[] { "SUB-S1", "SUB-S2" }, serials);
         }
+
+        [Fact]
+        public async Task PalletCaptureTakesTheChosenPalletOutOfAPalletInPallet()
+        {
+            var vm = await Start("SUBPAL");
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
+            await Wait<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = "00340000000000000900";   // SSCC of the master pallet
+            vm.SubmitArtikelCommand.Execute(null);
+
+            var select = (PaletteSelectViewModel)(await Wait<PaletteSelectPage>()).BindingContext;
+            select.SelectedObject = select.PalettenShowList.Single(p => p.VeNummer == "340000000000000901" && p.Artikelnummer == "SUB-PA");
+            select.ItemSelectedCommand.Execute(null);
+            select.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            // the chosen pallet's position and a header for the pallet it came in, both scanned with the master's NVE
+            var pal = server.Query("select p.Artikelnummer, p.Menge, r.Versandeinheit, r.GescanntMitVersandeinheit from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenzPal r "
+                + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where r.GescanntMitVersandeinheit = 340000000000000900 order by p.MdeBelPosID").ToList();
+            Assert.True(pal.Count == 2, Messages());
+            Assert.Equal(("SUB-PA", 6m, 340000000000000901L), ((string)pal[0].Artikelnummer, (decimal)pal[0].Menge, (long)pal[0].Versandeinheit));
+            Assert.Equal((null, 340000000000000900L), ((string)pal[1].Artikelnummer, (long)pal[1].Versandeinheit));
+        }
     }
 }

@@ -80,3 +80,25 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus)
 VALUES ('SUBSN', 'Einlagerung Seriennummer', -1, 1, 0, -1, NULL, 3, 0, 0, 1)
 GO
+-- Pallet in pallet on SUB-01: master NVE 340000000000000900 holding NVE ...901 (6 x SUB-PA) and ...902 (4 x SUB-PA).
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv)
+VALUES ('SUB-PA', 1, 'Palettenartikel', 'SUB-PA', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('SUB-PA', 1, 0, NULL)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 903, 901, 'SUB-PA', 0, NULL, 10)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, LagerplatzID, IstInBestand, IstGeloescht, Aktiv) VALUES (1, 340000000000000900, 2026, 901, -1, 0, -1)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, LagerplatzID, IstInBestand, IstGeloescht, Aktiv, VaterVersandeinheit, VaterBelegjahr, VaterPosIndex) VALUES (1, 340000000000000901, 2026, 901, -1, 0, -1, 340000000000000900, 2026, 1)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, LagerplatzID, IstInBestand, IstGeloescht, Aktiv, VaterVersandeinheit, VaterBelegjahr, VaterPosIndex) VALUES (1, 340000000000000902, 2026, 901, -1, 0, -1, 340000000000000900, 2026, 2)
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge, Mengeneinheit, MengeBasis, MengeBasisEinheit) VALUES (1, 340000000000000901, 2026, 1, 'SUB-PA', 0, 6, 'Stk', 6, 'Stk')
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge, Mengeneinheit, MengeBasis, MengeBasisEinheit) VALUES (1, 340000000000000902, 2026, 1, 'SUB-PA', 0, 4, 'Stk', 4, 'Stk')
+GO
+-- SUBPAL: taking out of stock by pallet; a pallet in a pallet lets the person choose (PalInPalWirkung 4).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, PalInPalWirkung, MengenVorschlagModus)
+VALUES ('SUBPAL', 'Entnahme Palette', -1, -1, 0, -1, NULL, 3, 0, 0, 0, 4, 0)
+GO

@@ -435,9 +435,9 @@ namespace belnetor.Mde.Next.ViewModels
                                     if (item == null)
                                         continue;
 
-                                    // Every pallet except the last is added with forceAdd, so only
-                                    // the last one can ask for a target location by hand.
-                                    await MdeBuilder.AddPalette(item, item.LagerPlatz ?? MdeBelegPosition?.Lagerplatz, MdeBelegPosition?.SollBelegPosition);
+                                    // each pallet's positions join the document
+                                    foreach (var palPos in await MdeBuilder.AddPalette(item, item.LagerPlatz ?? MdeBelegPosition?.Lagerplatz, MdeBelegPosition?.SollBelegPosition))
+                                        await AddPosition(palPos, false);
                                 }
 
                                 RefreshBezeichnungByRequest(await MdeBuilder.ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArtikel, this.VENummer, MdeBelegPosition));

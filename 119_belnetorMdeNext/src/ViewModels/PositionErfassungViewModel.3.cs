@@ -240,7 +240,11 @@ namespace belnetor.Mde.Next.ViewModels
                 pal = await UserSelectPalette(pal, untieMischpaletten, mischpaletteAufloesenModus, true);
             }
 
-            bool res = (await MdeBuilder.AddPalette(pal, pal.LagerPlatz ?? MdeBelegPosition?.Lagerplatz, MdeBelegPosition?.SollBelegPosition))?.Any() == true;
+            // the pallet's positions (and headers of pallets in pallets) join the document
+            var palPositionen = (await MdeBuilder.AddPalette(pal, pal.LagerPlatz ?? MdeBelegPosition?.Lagerplatz, MdeBelegPosition?.SollBelegPosition))?.ToList();
+            bool res = palPositionen?.Any() == true;
+            foreach (var palPos in palPositionen ?? new List<MdeBelegPosition>())
+                await AddPosition(palPos, false);
 
             OnPropertyChanged(nameof(PositionsCreatedVisible));
             OnPropertyChanged(nameof(PositionsCreated));
