@@ -162,5 +162,39 @@ namespace MdeNextApp.Tests
             Assert.Equal(("SUB-PA", 6m, 340000000000000901L), ((string)pal[0].Artikelnummer, (decimal)pal[0].Menge, (long)pal[0].Versandeinheit));
             Assert.Equal((null, 340000000000000900L), ((string)pal[1].Artikelnummer, (long)pal[1].Versandeinheit));
         }
+
+        [Fact]
+        public async Task ColliCaptureWeighsEachPackageAndAsksThePositionsLoadCarrier()
+        {
+            var vm = await Start("SUBCO");
+            await Capture(vm, "SUB-01", "SUB-CO", "9,5");   // the quantity typed is the first package's weight
+
+            var colli = (ErfassungColliListViewModel)(await Wait<ErfassungColliPage>()).BindingContext;
+            await Task.Delay(300);
+            colli.UserInput = "10,25";
+            colli.SubmitUserInputCommand.Execute(null);
+            await Task.Delay(500);
+            Assert.Equal(2, colli.Collies.Count);
+            colli.SubmitCommand.Execute(null);
+
+            var lt = (LadungstraegerListViewModel)(await Wait<ErfassungLadungstraegerPage>()).BindingContext;
+            lt.UserInput = "EUR";
+            lt.SubmitUserInputCommand.Execute(null);
+            for (var i = 0; i < 50 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is UserInputPopUpPage); i++) await Task.Delay(100);
+            var anzahl = (UserInputPopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last();
+            anzahl.Anzahl = 2;
+            anzahl.OKCommand.Execute(null);
+            await Task.Delay(500);
+            lt.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            var pos = server.QuerySingle("select MdeBelID, MdeBelPosID, MengeBasis from abaMdeBelegePositionen where Artikelnummer = 'SUB-CO'");
+            var weights = server.Query<decimal>("select Menge from abaMdeBelegePositionenReferenzCollis where MdeBelID = @MdeBelID and MdeBelPosID = @MdeBelPosID order by Menge", new { pos.MdeBelID, pos.MdeBelPosID });
+            var carrier = server.QuerySingle("select Ladungstraeger, Anzahl from abaMdeBelegePositionenLadungstraeger where MdeBelID = @MdeBelID and MdeBelPosID = @MdeBelPosID", new { pos.MdeBelID, pos.MdeBelPosID });
+            Assert.Equal(new[] { 9.5m, 10.25m }, weights);
+            Assert.Equal(19.75m, (decimal)pos.MengeBasis);
+            Assert.Equal(("EUR", 2L), ((string)carrier.Ladungstraeger, (long)carrier.Anzahl));
+        }
     }
 }

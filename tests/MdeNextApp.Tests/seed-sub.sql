@@ -102,3 +102,24 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, PalInPalWirkung, MengenVorschlagModus)
 VALUES ('SUBPAL', 'Entnahme Palette', -1, -1, 0, -1, NULL, 3, 0, 0, 0, 4, 0)
 GO
+-- Colli article SUB-CO: kg, cartons (Krt) of 10 kg as its colli kind (USER_MengeArtColli 1 = sales unit).
+ALTER TABLE ELBELORArtikel ADD USER_MengeArtColli smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MengeArtColli', 3, 'MengeArtColli', 255, -1, 0, 0, 0)
+GO
+-- the position's user field the colli step fills with the number of packages
+ALTER TABLE abaMdeBelegePositionen ADD USER_ColliAnzahl int NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('MDE-Belegposition', 'USER_ColliAnzahl', 4, 'ColliAnzahl', 255, -1, 0, 0, 0)
+GO
+INSERT INTO abaMengeneinheiten (ME, IstGewichtseinheit, Umrechungsfaktor) SELECT 'kg', -1, 1 WHERE NOT EXISTS (SELECT 1 FROM abaMengeneinheiten WHERE ME = 'kg')
+GO
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, UmrechnungsfaktorVK, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv, USER_MengeArtColli)
+VALUES ('SUB-CO', 1, 'Colliartikel', 'SUB-CO', 'kg', 'kg', 'Krt', 10, 3, 0, 0, -1, -1, 1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('SUB-CO', 1, 0, NULL)
+GO
+-- SUBCO: putting away with colli capture (Collipflicht -1) and the load carriers of each position asked in the quantity step (mode 2).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, Collipflicht, LadungstraegerAbfrageModusPosition)
+VALUES ('SUBCO', 'Einlagerung Colli', -1, 1, 0, -1, NULL, 3, 0, 0, 0, -1, 2)
+GO
