@@ -196,5 +196,33 @@ namespace MdeNextApp.Tests
             Assert.Equal(19.75m, (decimal)pos.MengeBasis);
             Assert.Equal(("EUR", 2L), ((string)carrier.Ladungstraeger, (long)carrier.Anzahl));
         }
+
+        [Fact]
+        public async Task BinPalletsOfAnArticleArePickedOnTheMultiSelectPage()
+        {
+            var vm = await Start("SUBPM");
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
+            // the articles on the bin: SUB-PA
+            var articles = (await Wait<ListViewPage>()).FindByName<ListView>("ViewList");
+            await Task.Delay(300);
+            articles.SelectedItem = ((System.Collections.IEnumerable)articles.ItemsSource).Cast<ArtikelBestandItem>().Single(a => a.Artikelnummer == "SUB-PA");
+            // its two pallets there: both taken
+            var multi = (PalettenMultiSelectViewModel)(await Wait<PalettenMultiSelectPage>()).BindingContext;
+            foreach (var row in multi.PalettenShowList.ToList())
+            {
+                multi.SelectedObject = row;
+                multi.ItemSelectedCommand.Execute(null);
+            }
+            await multi.SubmitCommand.ExecuteAsync();
+            await Save(vm);
+
+            using var server = app.Server();
+            var pals = server.Query<long>("select r.Versandeinheit from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenzPal r on r.MachineID = p.MachineID "
+                + "and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID join abaMdeBelege b on b.MachineID = p.MachineID and b.MdeBelID = p.MdeBelID "
+                + "where b.MdeBelegkennzeichen = 'SUBPM' and p.Artikelnummer = 'SUB-PA' order by 1");
+            Assert.Equal(new[] { 340000000000000901L, 340000000000000902L }, pals);
+        }
     }
 }

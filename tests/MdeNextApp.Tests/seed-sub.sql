@@ -123,3 +123,7 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, Collipflicht, LadungstraegerAbfrageModusPosition)
 VALUES ('SUBCO', 'Einlagerung Colli', -1, 1, 0, -1, NULL, 3, 0, 0, 0, -1, 2)
 GO
+-- SUBPM: taking out of stock; after the bin the person picks an article of the bin and then its pallets there (ArtikelZuLagerplatzModus 2).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, ArtikelZuLagerplatzModus)
+VALUES ('SUBPM', 'Entnahme Paletten am Platz', -1, -1, 0, -1, NULL, 3, 0, 0, 0, 2)
+GO
