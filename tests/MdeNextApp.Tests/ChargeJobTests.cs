@@ -204,10 +204,10 @@ namespace MdeNextApp.Tests
             vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
             vm.SubmitLagerPlatzCommand.Execute(null);
             ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
-            // the articles on the bin: SUB-PA
+            // the articles on the bin: SUB-PB
             var articles = (await Wait<ListViewPage>()).FindByName<ListView>("ViewList");
             await Task.Delay(300);
-            articles.SelectedItem = ((System.Collections.IEnumerable)articles.ItemsSource).Cast<ArtikelBestandItem>().Single(a => a.Artikelnummer == "SUB-PA");
+            articles.SelectedItem = ((System.Collections.IEnumerable)articles.ItemsSource).Cast<ArtikelBestandItem>().Single(a => a.Artikelnummer == "SUB-PB");
             // its two pallets there: both taken
             var multi = (PalettenMultiSelectViewModel)(await Wait<PalettenMultiSelectPage>()).BindingContext;
             foreach (var row in multi.PalettenShowList.ToList())
@@ -221,8 +221,8 @@ namespace MdeNextApp.Tests
             using var server = app.Server();
             var pals = server.Query<long>("select r.Versandeinheit from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenzPal r on r.MachineID = p.MachineID "
                 + "and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID join abaMdeBelege b on b.MachineID = p.MachineID and b.MdeBelID = p.MdeBelID "
-                + "where b.MdeBelegkennzeichen = 'SUBPM' and p.Artikelnummer = 'SUB-PA' order by 1");
-            Assert.Equal(new[] { 340000000000000901L, 340000000000000902L }, pals);
+                + "where b.MdeBelegkennzeichen = 'SUBPM' and p.Artikelnummer = 'SUB-PB' order by 1");
+            Assert.Equal(new[] { 340000000000000911L, 340000000000000912L }, pals);
         }
     }
 }

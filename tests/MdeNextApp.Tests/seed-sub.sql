@@ -1,5 +1,6 @@
 -- Test data of the batch, serial-number, pallet, colli and load-carrier captures (tests/MdeNextApp.Tests/ChargeJobTests.cs).
 -- Document types SUB* are in no tile group and not assigned to mde1 (the document-type list stays as it is); the tests start them by their Kennzeichen.
+-- Quantities saved by these tests avoid 3 and 7, which the stock-movement tests look for.
 -- The article user fields of the batch and serial-number steps (ChargenConfig, ChargenHelper, serial numbers), as the ERP defines them.
 ALTER TABLE ELBELORArtikel ADD USER_ChargennummerRegel int NULL
 GO
@@ -122,6 +123,22 @@ GO
 -- SUBCO: putting away with colli capture (Collipflicht -1) and the load carriers of each position asked in the quantity step (mode 2).
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, Collipflicht, LadungstraegerAbfrageModusPosition)
 VALUES ('SUBCO', 'Einlagerung Colli', -1, 1, 0, -1, NULL, 3, 0, 0, 0, -1, 2)
+GO
+-- Two pallets of SUB-PB on SUB-01 (NVE ...911 with 5, ...912 with 8), picked by article on the bin.
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv)
+VALUES ('SUB-PB', 1, 'Palettenartikel B', 'SUB-PB', 'Stk', 'Stk', 'Stk', 0, 0, 0, -1, -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('SUB-PB', 1, 0, NULL)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 904, 901, 'SUB-PB', 0, NULL, 13)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, LagerplatzID, IstInBestand, IstGeloescht, Aktiv) VALUES (1, 340000000000000911, 2026, 901, -1, 0, -1)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, LagerplatzID, IstInBestand, IstGeloescht, Aktiv) VALUES (1, 340000000000000912, 2026, 901, -1, 0, -1)
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge, Mengeneinheit, MengeBasis, MengeBasisEinheit) VALUES (1, 340000000000000911, 2026, 1, 'SUB-PB', 0, 5, 'Stk', 5, 'Stk')
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge, Mengeneinheit, MengeBasis, MengeBasisEinheit) VALUES (1, 340000000000000912, 2026, 1, 'SUB-PB', 0, 8, 'Stk', 8, 'Stk')
 GO
 -- SUBPM: taking out of stock; after the bin the person picks an article of the bin and then its pallets there (ArtikelZuLagerplatzModus 2).
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, ArtikelZuLagerplatzModus)
