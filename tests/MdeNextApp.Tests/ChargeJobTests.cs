@@ -135,5 +135,94 @@ namespace MdeNextApp.Tests
                 + "on p.MachineID = s.MachineID and p.MdeBelID = s.MdeBelID and p.MdeBelPosID = s.MdeBelPosID where p.Artikelnummer = 'SUB-SN' order by 1");
             Assert.Equal(new[] { "SUB-S1", "SUB-S2" }, serials);
         }
+
+        [Fact]
+        public async Task PalletCaptureTakesTheChosenPalletOutOfAPalletInPallet()
+        {
+            var vm = await Start("SUBPAL");
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
+            await Wait<ErfassungPositionenPage>();
+            await Task.Delay(500);
+            vm.VENummer = vm.VENummerScanned = "00340000000000000900";   // SSCC of the master pallet
+            vm.SubmitArtikelCommand.Execute(null);
+
+            var select = (PaletteSelectViewModel)(await Wait<PaletteSelectPage>()).BindingContext;
+            select.SelectedObject = select.PalettenShowList.Single(p => p.VeNummer == "340000000000000901" && p.Artikelnummer == "SUB-PA");
+            select.ItemSelectedCommand.Execute(null);
+            select.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            // the chosen pallet's position and a header for the pallet it came in, both scanned with the master's NVE
+            var pal = server.Query("select p.Artikelnummer, p.Menge, r.Versandeinheit, r.GescanntMitVersandeinheit from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenzPal r "
+                + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where r.GescanntMitVersandeinheit = 340000000000000900 order by p.MdeBelPosID").ToList();
+            Assert.True(pal.Count == 2, Messages());
+            Assert.Equal(("SUB-PA", 6m, 340000000000000901L), ((string)pal[0].Artikelnummer, (decimal)pal[0].Menge, (long)pal[0].Versandeinheit));
+            Assert.Equal((null, 340000000000000900L), ((string)pal[1].Artikelnummer, (long)pal[1].Versandeinheit));
+        }
+
+        [Fact]
+        public async Task ColliCaptureWeighsEachPackageAndAsksThePositionsLoadCarrier()
+        {
+            var vm = await Start("SUBCO");
+            await Capture(vm, "SUB-01", "SUB-CO", "9,5");   // the quantity typed is the first package's weight
+
+            var colli = (ErfassungColliListViewModel)(await Wait<ErfassungColliPage>()).BindingContext;
+            await Task.Delay(300);
+            colli.UserInput = "10,25";
+            colli.SubmitUserInputCommand.Execute(null);
+            await Task.Delay(500);
+            Assert.Equal(2, colli.Collies.Count);
+            colli.SubmitCommand.Execute(null);
+
+            var lt = (LadungstraegerListViewModel)(await Wait<ErfassungLadungstraegerPage>()).BindingContext;
+            lt.UserInput = "EUR";
+            lt.SubmitUserInputCommand.Execute(null);
+            for (var i = 0; i < 50 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is UserInputPopUpPage); i++) await Task.Delay(100);
+            var anzahl = (UserInputPopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last();
+            anzahl.Anzahl = 2;
+            anzahl.OKCommand.Execute(null);
+            await Task.Delay(500);
+            lt.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            var pos = server.QuerySingle("select MdeBelID, MdeBelPosID, MengeBasis from abaMdeBelegePositionen where Artikelnummer = 'SUB-CO'");
+            var weights = server.Query<decimal>("select Menge from abaMdeBelegePositionenReferenzCollis where MdeBelID = @MdeBelID and MdeBelPosID = @MdeBelPosID order by Menge", new { pos.MdeBelID, pos.MdeBelPosID });
+            var carrier = server.QuerySingle("select Ladungstraeger, Anzahl from abaMdeBelegePositionenLadungstraeger where MdeBelID = @MdeBelID and MdeBelPosID = @MdeBelPosID", new { pos.MdeBelID, pos.MdeBelPosID });
+            Assert.Equal(new[] { 9.5m, 10.25m }, weights);
+            Assert.Equal(19.75m, (decimal)pos.MengeBasis);
+            Assert.Equal(("EUR", 2L), ((string)carrier.Ladungstraeger, (long)carrier.Anzahl));
+        }
+
+        [Fact]
+        public async Task BinPalletsOfAnArticleArePickedOnTheMultiSelectPage()
+        {
+            var vm = await Start("SUBPM");
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
+            // the articles on the bin: SUB-PB
+            var articles = (await Wait<ListViewPage>()).FindByName<ListView>("ViewList");
+            await Task.Delay(300);
+            articles.SelectedItem = ((System.Collections.IEnumerable)articles.ItemsSource).Cast<ArtikelBestandItem>().Single(a => a.Artikelnummer == "SUB-PB");
+            // its two pallets there: both taken
+            var multi = (PalettenMultiSelectViewModel)(await Wait<PalettenMultiSelectPage>()).BindingContext;
+            foreach (var row in multi.PalettenShowList.ToList())
+            {
+                multi.SelectedObject = row;
+                multi.ItemSelectedCommand.Execute(null);
+            }
+            await multi.SubmitCommand.ExecuteAsync();
+            await Save(vm);
+
+            using var server = app.Server();
+            var pals = server.Query<long>("select r.Versandeinheit from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenzPal r on r.MachineID = p.MachineID "
+                + "and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID join abaMdeBelege b on b.MachineID = p.MachineID and b.MdeBelID = p.MdeBelID "
+                + "where b.MdeBelegkennzeichen = 'SUBPM' and p.Artikelnummer = 'SUB-PB' order by 1");
+            Assert.Equal(new[] { 340000000000000911L, 340000000000000912L }, pals);
+        }
     }
 }
