@@ -19,8 +19,8 @@ public class UpdateTests(ServerFixture server)
         // The app names the platform "Windows".
         Assert.Equal("1.5.0", await server.Client.GetStringAsync("api/update/GetLatestVersion/Windows"));
 
-        // The app's own update calls take the newest Android file.
-        Assert.Equal("1.10.0", await server.Client.GetStringAsync($"api/update/GetVersionAPK/{ServerFixture.Conn}"));
+        // The app's own update calls take the newest Android file; the app reads the version as a JSON string.
+        Assert.Equal("1.10.0", await server.Client.GetFromJsonAsync<string>($"api/update/GetVersionAPK/{ServerFixture.Conn}"));
 
         var response = await server.Client.PostAsync("api/update/GetApp/Android/1.4.2", null);
         response.EnsureSuccessStatusCode();

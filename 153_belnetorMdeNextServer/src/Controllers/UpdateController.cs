@@ -144,7 +144,8 @@ namespace belnetor.MdeNext.Server.Controllers
 		[AcceptVerbs("GET")]
 		public IActionResult GetVersionAPK(string connName)
 		{
-			return GetLatestVersion(Platform.ANDROID.ToString());
+			// the app reads this answer as a JSON string (GetAsync<string>)
+			return new JsonResult(GetLatestVersionName(Platform.ANDROID.ToString()));
 		}
 
 		/// <summary>

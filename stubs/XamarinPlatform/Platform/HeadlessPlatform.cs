@@ -57,6 +57,8 @@ namespace belnetor.Mde.Next.Headless
         public static void LoadApplication(Application app)
         {
             Application.Current = app;
+            // a renderer enables the page it shows: only then does the page hand on its alerts (DisplayAlert)
+            if (app.MainPage != null) app.MainPage.IsPlatformEnabled = true;
             app.DescendantAdded += (s, e) => { if (e.Element is NavigationPage nav) Show(nav); };
             if (app.MainPage is FlyoutPage flyout && flyout.Detail is NavigationPage detail) Show(detail);
             else if (app.MainPage is NavigationPage main) Show(main);
