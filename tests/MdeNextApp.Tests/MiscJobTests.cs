@@ -69,6 +69,23 @@ namespace MdeNextApp.Tests
             using var db = app.Server();
             Assert.Equal(2.054m, db.QuerySingle<decimal>("select p.Menge from abaMdeBelegePositionen p where p.MachineID = 'HEADLESS-01' and p.Artikelnummer = 'MSC-1'"));
         }
+
+        // A scale that cannot be reached: the error is shown and no quantity is taken; a typed quantity passes unchanged.
+        [Fact]
+        public async Task ScaleErrorIsShownAndTakesNoQuantity()
+        {
+            using (var server = app.Server())
+                server.Execute("update abaWaage set ConnectionString = @cs where Mandant = 1 and WaageId = 918",
+                    new { cs = $"IPAddress=127.0.0.1;Port={FreePort()};Timeout=1000;WaageNummer=1" });
+            var messages = Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages;
+            var before = messages.Count;
+            var vm = new MdeBaseViewModel(app.Top.Navigation);
+
+            Assert.Null(await vm.GetWaageInput("0001918001000000000000"));
+            Assert.Contains(messages.Skip(before), m => m.BackgroundColor == (Color)Application.Current.Resources["Error"]);
+            Assert.Equal("12.5", await vm.GetWaageInput("12.5"));
+        }
+
         // The scale barcode: ident(4) scale(3) mode(3) flags(3: 1 print, 2 memo) value(9); only 22 characters are one.
         [Fact]
         public void ScaleBarcodeIsReadByItsFields()
