@@ -70,7 +70,8 @@ namespace MdeNextApp.Tests
             Assert.Equal(2.054m, db.QuerySingle<decimal>("select p.Menge from abaMdeBelegePositionen p where p.MachineID = 'HEADLESS-01' and p.Artikelnummer = 'MSC-1'"));
         }
 
-        // A scale that cannot be reached: the error is shown and no quantity is taken; a typed quantity passes unchanged.
+        // A scale that cannot be reached: the error is shown and no quantity is taken; a typed quantity passes unchanged;
+        // the init barcode gives no quantity either.
         [Fact]
         public async Task ScaleErrorIsShownAndTakesNoQuantity()
         {
@@ -84,6 +85,7 @@ namespace MdeNextApp.Tests
             Assert.Null(await vm.GetWaageInput("0001918001000000000000"));
             Assert.Contains(messages.Skip(before), m => m.BackgroundColor == (Color)Application.Current.Resources["Error"]);
             Assert.Equal("12.5", await vm.GetWaageInput("12.5"));
+            Assert.Null(await vm.GetWaageInput("0001918000000000000000"));   // init: no quantity
         }
 
         // The scale barcode: ident(4) scale(3) mode(3) flags(3: 1 print, 2 memo) value(9); only 22 characters are one.

@@ -158,9 +158,9 @@ namespace belnetor.Mde.Next.Services
                 // Only a weighing takes the tare passed in. For tare modes, the tare decoded from
                 // the barcode is kept.
                 if (request.Command == WaageCommand.Wiegen) request.TaraGewicht = tara;
-                // This reply is built and then discarded, so InitWaage continues and is sent to
-                // the server like every other command.
-                if (request.Command == WaageCommand.InitWaage) await Task.FromResult(new WaageReply {MessageType = WaageMessageType.Message, GewichtLesenReply = new GewichtLesenReply(){Nettogewicht = Decimal.Zero}});
+                // InitWaage is answered here with a zero net weight, so the scanned text yields no
+                // quantity.
+                if (request.Command == WaageCommand.InitWaage) return await Task.FromResult(new WaageReply {MessageType = WaageMessageType.Message, GewichtLesenReply = new GewichtLesenReply(){Nettogewicht = Decimal.Zero}});
 
                 request.ConnectionName = SettingsService.SelectedConnection.Name;
                 if (request.WithMemo)
