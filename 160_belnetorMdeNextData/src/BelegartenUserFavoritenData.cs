@@ -18,9 +18,9 @@ public class BelegartenUserFavoritenData
 
     public static void Save(IDbConnection conn, IDbTransaction trans, BelegartenUserFavoritenItem item)
     {
-        // A SortierIndex of 0 means "append". The new favourite gets the current maximum plus one,
+        // A SortierIndex of 0 (or none) means "append". The new favourite gets the current maximum plus one,
         // so on an empty list the scalar reads 0 and the first entry gets 1.
-        if (item.SortierIndex == 0)
+        if (item.SortierIndex.GetValueOrDefault() == 0)
         {
             var sql = $"select max(SortierIndex) as sortIndex from {TableFavoriten} where {_clause}";
             var sortind = conn.ExecuteScalar<short>(sql, new { item.Mandant, item.UserName, item.Typ }, trans);

@@ -20,7 +20,7 @@ public class BelegartenUserFavoritenItem
     /// Typ tells what kind of entry Wert holds; SortierIndex orders a user's favourites.
     /// </summary>
     public FavoritTyp Typ { get; set; }
-    public short SortierIndex { get; set; }
+    public short? SortierIndex { get; set; }
     public string? FarbeIdHex { get; set; }
     public string? Matchcode { get; set; }
     public string? Wert { get; set; }

@@ -17,7 +17,7 @@ namespace belnetor.MdeNext.Data
         /// <summary>
         /// IstWartung and Aktiv use the -1/0 short flag; their Bool wrappers are not persisted.
         /// </summary>
-        public short IstWartung { get; set; }
+        public short? IstWartung { get; set; }
         [SqlIgnoreProperty]
         public bool IstWartungBool { get => (IstWartung == -1); set {if (value == true) IstWartung = -1; else IstWartung = 0;}}
         public short Aktiv { get; set; }

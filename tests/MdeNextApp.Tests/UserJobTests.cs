@@ -1,0 +1,225 @@
+using System.Collections;
+using System.IO;
+using System.Linq;
+using System.Threading.Tasks;
+using belnetor.Mde.Next;
+using belnetor.Mde.Next.Controls;
+using belnetor.Mde.Next.Data;
+using belnetor.Mde.Next.Data.Services;
+using belnetor.Mde.Next.Headless;
+using belnetor.Mde.Next.ViewModels;
+using belnetor.Mde.Next.Views;
+using Dapper;
+using Microsoft.Extensions.DependencyInjection;
+using Plugin.NFC;
+using Xamarin.Forms;
+using Xunit;
+
+namespace MdeNextApp.Tests
+{
+    /// <summary>Login/logout, password, favourites, user and device settings as a person works them on the started app.</summary>
+    [Collection("app")]
+    public class UserJobTests(AppFixture app)
+    {
+        static ISettingsService SettingsService => Startup.ServiceProvider.GetService<ISettingsService>();
+        MainFlyoutPage Flyout => (MainFlyoutPage)app.App.MainPage;
+
+        // The menu's "login" entry: leaves the user's pages for the login page.
+        async Task<LoginPageViewModel> Logout()
+        {
+            Flyout.MenuPage.Login.SendClicked();
+            var vm = (LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext;
+            await Task.Delay(500);   // the page fills in the last user and workstation
+            return vm;
+        }
+
+        async Task Login(LoginPageViewModel vm, string user = "mde1", string password = "geheim")
+        {
+            vm.UserName = user;
+            vm.Password = password;
+            vm.Arbeitsplatz = "AP1";
+            await vm.LoginCommand.ExecuteAsync();
+            await WaitFor<BelegartPage>();
+        }
+
+        // The messages the app showed: toasts and open popups.
+        static string Shown => string.Join("|", Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages.Select(m => m.Text)
+            .Concat(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.OfType<DialogBasePopUpPage>().Select(p => p.Message)));
+
+        async Task<T> WaitFor<T>() where T : Page
+        {
+            try { return await app.WaitFor<T>(); }
+            catch (System.TimeoutException e) { throw new System.TimeoutException(e.Message + ": " + Shown); }
+        }
+
+        // Picks an entry of the list page the app opened (as a tap on it).
+        async Task Pick<T>(System.Func<T, bool> which)
+        {
+            var list = (await WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
+            list.SelectedItem = ((IEnumerable)list.ItemsSource).Cast<T>().First(which);
+        }
+
+        // Switches the second tile group on the server and brings it to the device (menu "sync").
+        async Task SwitchTileGroup(bool on)
+        {
+            using (var server = app.Server())
+                server.Execute("update abaMdeBelegartenAnzeigeGruppen set Aktiv = @aktiv where ID = 91", new { aktiv = on ? -1 : 0 });
+            Flyout.MenuPage.Sync.SendClicked();
+            for (var i = 0; i < 100; i++)
+            {
+                using (var local = SettingsService.LocalConnection)
+                    if (local.QuerySingle<int>("select Aktiv from abaMdeBelegartenAnzeigeGruppen where ID = 91") == (on ? -1 : 0)) return;
+                await Task.Delay(100);
+            }
+            throw new System.TimeoutException("sync");
+        }
+
+        [Fact]
+        public async Task BadgeLogsTheUserInToItsTileGroupsAndRegistersTheDevice()
+        {
+            // an interrupted capture of usr1 lies on the device: the login reads it and builds its document type's workflow
+            File.WriteAllText(Path.Combine(app.DataDir, "device", "usr1CurrentBeleg.txt"), "{\"MdeBelegkennzeichen\":\"UM\"}");
+            await SwitchTileGroup(true);
+            await Logout();
+            try
+            {
+                Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("04A1B2C3", "CARD-USR1")));
+                var tiles = await WaitFor<BelegartenAnzeigeGruppePage>();
+                Assert.Equal("usr1", SettingsService.MdeUser.UserName);
+                using (var server = app.Server())
+                    Assert.Equal("usr1", server.QuerySingle<string>("select Bearbeiter from abaMDEGeraete where MachineID = 'HEADLESS-01'"));
+
+                var buttons = tiles.FindByName<Grid>("AnzeigeGruppeGrid").Children.OfType<BelegBereichButton>().ToList();
+                Assert.Equal(2, buttons.Count);
+                buttons.Single(b => b.TitleText == "Versand").TappedCommand.Execute(null);
+                var types = await WaitFor<BelegartPage>();
+                Assert.Equal(new[] { "USR" }, ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Select(i => i.Belegart.Kennzeichen));
+            }
+            finally
+            {
+                File.Delete(Path.Combine(app.DataDir, "device", "usr1CurrentBeleg.txt"));
+                await SwitchTileGroup(false);
+                await Login(await Logout());
+            }
+        }
+
+        [Fact]
+        public async Task IdleUserIsLoggedOffByForce()
+        {
+            await Logout();
+            HeadlessPlatform.NfcReader.PresentTag(new TagInfo("04A1B2C3", "CARD-USR1"));
+            await WaitFor<BelegartPage>();
+            Assert.Equal(1, SettingsService.MdeUser.LogOffMinutes);   // the timer the login started
+
+            await app.App.UserActivityService.TimeoutAction();   // the idle timer runs out
+            var login = (LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext;
+            Assert.Null(SettingsService.MdeUser);
+            Assert.Contains(Xamarin.CommunityToolkit.Helpers.LocalizationResourceManager.Current["AutoLogOffForce"], Shown);
+            await Task.Delay(500);
+            await Login(login);
+        }
+
+        [Fact]
+        public async Task WorkstationIsSwitchedFromTheMenu()
+        {
+            var switching = Flyout.ChangeArbeitsplatz_ClickedAsync();
+            await Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == "USR-AP2");
+            await switching;
+            try
+            {
+                Assert.Equal("USR-AP2", SettingsService.MdeUser.Arbeitsplatz);
+                Assert.Equal("USR-AP2", SettingsService.LastArbeitsplatz);
+            }
+            finally
+            {
+                switching = Flyout.ChangeArbeitsplatz_ClickedAsync();
+                await Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == "AP1");
+                await switching;
+            }
+            Assert.Equal("AP1", SettingsService.MdeUser.Arbeitsplatz);
+        }
+
+        [Fact]
+        public async Task ChangedPasswordIsStoredOnTheServerAndLogsIn()
+        {
+            var login = await Logout();
+            try
+            {
+                login.UserName = "usr2";
+                await login.ChangePasswordCommand.ExecuteAsync();
+                await WaitFor<ChangePasswordPage>();
+                login.Password = "alt-usr2";
+                login.NewPassword = login.ConfirmNewPassword = "neu-usr2";
+                await login.SubmitNewPasswordCommand.ExecuteAsync();
+                await WaitFor<LoginPage>();
+                using (var server = app.Server())
+                    Assert.Equal("neu-usr2", server.QuerySingle<string>("select Password from abaMdeUser where UserName = 'usr2'"));
+
+                await Login(login, "usr2", "neu-usr2");
+                Assert.Equal("usr2", SettingsService.MdeUser.UserName);
+            }
+            finally { await Login(await Logout()); }
+        }
+
+        [Fact]
+        public async Task FavouriteIsAddedShownAndRemoved()
+        {
+            var types = await WaitFor<BelegartPage>();
+            var list = types.FindByName<ListView>("ListBelegart");
+            var um = ((IEnumerable)list.ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == "UM");
+            async Task<FavoritViewModel> OpenFavourite()
+            {
+                var cell = (ViewCell)list.ItemTemplate.CreateContent();
+                cell.BindingContext = um;
+                ((IMenuItemController)cell.ContextActions[0]).Activate();   // the row's context menu entry
+                return (FavoritViewModel)(await WaitFor<FavoritPage>()).BindingContext;
+            }
+            string Saved() { using var server = app.Server(); return server.QuerySingleOrDefault<string>("select Matchcode from abaMdeBelegartenUserFavoriten where UserName = 'mde1' and Kennzeichen = 'UM'"); }
+
+            var fav = await OpenFavourite();
+            fav.Favorit.Matchcode = "Mein UM";
+            fav.SaveCommand.Execute(null);
+            await WaitFor<BelegartPage>();
+            await Task.Delay(300);
+            Assert.Equal("Mein UM", Saved());
+
+            await Flyout.Favourites_ClickedAsync();
+            var favourites = await WaitFor<BelegartPage>();
+            Assert.NotSame(types, favourites);
+            Assert.Equal(new[] { "UM" }, ((IEnumerable)favourites.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Select(i => i.Belegart.Kennzeichen));
+            await favourites.Navigation.PopAsync();
+
+            fav = await OpenFavourite();
+            fav.DeleteCommand.Execute(null);
+            await WaitFor<BelegartPage>();
+            await Task.Delay(300);
+            Assert.Null(Saved());
+        }
+
+        [Fact]
+        public async Task UserSettingsStoreLanguageAndBadge()
+        {
+            var login = await Logout();
+            await Login(login, "usr3", "pw-usr3");
+            try
+            {
+                var tap = (TapGestureRecognizer)Flyout.MenuPage.UserSettings.GestureRecognizers[0];
+                tap.SendTapped(Flyout.MenuPage.UserSettings);
+                var vm = (UserSettingsPageViewModel)(await WaitFor<UserSettingsPage>()).BindingContext;
+                var choose = vm.GetLanguageCommand.ExecuteAsync();
+                await Pick<Language>(l => l.Code == "en");
+                await choose;
+                await Task.Delay(200);
+                Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("0A0B0C", "CARD-USR3")));
+                vm.SaveCommand.Execute(null);
+                await WaitFor<BelegartPage>();
+                await Task.Delay(300);
+
+                using var server = app.Server();
+                var row = server.QuerySingle("select Sprache, Kartennummer from abaMdeUser where UserName = 'usr3'");
+                Assert.Equal(("en", "card-usr3"), ((string)row.Sprache, (string)row.Kartennummer));
+            }
+            finally { await Login(await Logout()); }
+        }
+    }
+}
