@@ -221,5 +221,104 @@ namespace MdeNextApp.Tests
             }
             finally { await Login(await Logout()); }
         }
+
+        async Task<SettingsPageViewModel> OpenSettings()
+        {
+            Flyout.MenuPage.Settings.SendClicked();
+            return (SettingsPageViewModel)(await WaitFor<SettingsPage>()).BindingContext;
+        }
+
+        // Taps the lock symbol of the settings page; with a password page opening, returns its view model.
+        async Task<(Task tap, SettingsPasswordViewModel vm)> TapLock(SettingsPageViewModel settings)
+        {
+            var tap = settings.UnlockSettingsCommand.ExecuteAsync();
+            if (tap.IsCompleted) return (tap, null);
+            return (tap, (SettingsPasswordViewModel)(await WaitFor<SettingsPasswordPage>()).BindingContext);
+        }
+
+        [Fact]
+        public async Task SettingsPasswordLocksTheDeviceSettings()
+        {
+            var settings = await OpenSettings();
+            try
+            {
+                var (tap, pw) = await TapLock(settings);   // no password yet: the page asks for a new one
+                pw.NewPassword = pw.ConfirmNewPassword = "set-usr";
+                await pw.SubmitNewPasswordCommand.ExecuteAsync();
+                await tap;
+                Assert.False(settings.Locked);
+                using (var server = app.Server())
+                    Assert.NotEqual("set-usr", server.QuerySingle<string>("select Value from abaSysConfig where Tree = 'mdenext' and Token = 'config' and Property = 'settings'"));
+
+                await (await TapLock(settings)).tap;
+                Assert.True(settings.Locked);
+
+                (tap, pw) = await TapLock(settings);
+                pw.Password = "falsch";
+                await pw.SubmitNewPasswordCommand.ExecuteAsync();
+                Assert.IsType<SettingsPasswordPage>(app.Top);
+                pw.Password = "set-usr";
+                await pw.SubmitNewPasswordCommand.ExecuteAsync();
+                await tap;
+                Assert.False(settings.Locked);
+            }
+            finally
+            {
+                await (await TapLock(settings)).tap;   // locks again; the password is taken away as a person does it
+                var (tap, pw) = await TapLock(settings);
+                pw.ChangePasswordCommand.Execute(null);
+                pw.Password = "set-usr";
+                await pw.SubmitNewPasswordCommand.ExecuteAsync();
+                await tap;
+                Assert.False(settings.Locked);
+                await Login(await Logout());
+            }
+        }
+
+        [Fact]
+        public async Task DroppedDatabaseIsDownloadedAgain()
+        {
+            var settings = await OpenSettings();
+            var drop = settings.DropDatabaseCommand.ExecuteAsync();
+            await AppFixture.ConfirmYes();
+            await drop;
+            Assert.False(File.Exists(app.LocalDatabase));
+
+            await settings.SyncDatabaseCommand.ExecuteAsync();
+            Assert.True(File.Exists(app.LocalDatabase));
+            await Login((LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext);
+        }
+
+        [Fact]
+        public async Task GoingOnlineAsksWhenTheServerIsNotReachable()
+        {
+            var page = await OpenSettings();
+            var online = app.Top.FindByName<Switch>("OnlineSwitch");
+            var port = page.Port;
+            try
+            {
+                online.IsToggled = false;
+                page.Port = 9;   // nothing listens there
+                online.IsToggled = true;
+                for (var i = 0; i < 100 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
+                    await Task.Delay(100);
+                ((DialogBasePopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last()).NoCommand.Execute(null);
+                await Task.Delay(300);
+                Assert.False(SettingsService.Online);
+                Assert.False(online.IsToggled);
+
+                page.Port = port;
+                online.IsToggled = true;
+                await Task.Delay(500);
+                Assert.True(SettingsService.Online);
+                Assert.Empty(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack);
+            }
+            finally
+            {
+                page.Port = port;
+                SettingsService.Online = true;
+                await Login(await Logout());
+            }
+        }
     }
 }

@@ -86,7 +86,9 @@ namespace belnetor.Extensions.Data.Encryption
                 CryptoStream cs = new CryptoStream(ms, TCSP.CreateDecryptor(Key, IV), CryptoStreamMode.Read);
 
                 byte[] buffer = new byte[ms.Length];
-                int bytesRead = cs.Read(buffer, 0, buffer.Length);
+                // a crypto stream may hand out fewer bytes than asked for (one block per call): read to the end
+                int bytesRead = 0, n;
+                while (bytesRead < buffer.Length && (n = cs.Read(buffer, bytesRead, buffer.Length - bytesRead)) > 0) bytesRead += n;
 
                 int readBytes = buffer.Length;
                 for (int i = buffer.Length; i > -1; i--)
