@@ -104,6 +104,26 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task BadgeWithoutAutoLoginAsksForThePassword()
+        {
+            var login = await Logout();
+            try
+            {
+                HeadlessPlatform.NfcReader.PresentTag(new TagInfo("04D5E6", "CARD-USR4"));
+                await Task.Delay(500);
+                Assert.IsType<LoginPage>(app.Top);
+                Assert.Equal("usr4", login.UserName);
+                Assert.Null(SettingsService.MdeUser);
+
+                login.Password = "pw-usr4";
+                await login.LoginCommand.ExecuteAsync();
+                await WaitFor<BelegartPage>();
+                Assert.Equal("usr4", SettingsService.MdeUser.UserName);
+            }
+            finally { await Login(await Logout()); }
+        }
+
+        [Fact]
         public async Task IdleUserIsLoggedOffByForce()
         {
             await Logout();
@@ -159,6 +179,24 @@ namespace MdeNextApp.Tests
                 Assert.Equal("usr2", SettingsService.MdeUser.UserName);
             }
             finally { await Login(await Logout()); }
+        }
+
+        [Fact]
+        public async Task PasswordIsNotChangedWhenTheRepeatDiffers()
+        {
+            var login = await Logout();
+            login.UserName = "usr4";
+            await login.ChangePasswordCommand.ExecuteAsync();
+            await WaitFor<ChangePasswordPage>();
+            login.Password = "pw-usr4";
+            login.NewPassword = "neu-1";
+            login.ConfirmNewPassword = "neu-2";
+            await login.SubmitNewPasswordCommand.ExecuteAsync();
+            Assert.IsType<ChangePasswordPage>(app.Top);
+            using (var server = app.Server())
+                Assert.Equal("pw-usr4", server.QuerySingle<string>("select Password from abaMdeUser where UserName = 'usr4'"));
+            await app.Top.Navigation.PopAsync();
+            await Login(login);
         }
 
         [Fact]
@@ -319,6 +357,20 @@ namespace MdeNextApp.Tests
                 SettingsService.Online = true;
                 await Login(await Logout());
             }
+        }
+
+        [Fact]
+        public async Task EmployeeBadgeIsLookedUpOnTheServer()
+        {
+            // the employee login that time recording asks for before its work: the badge is read on the login page
+            var nav = app.Top.Navigation;
+            var validator = belnetor.Mde.Next.Validators.ValidationProcessor.BuildValidator(new belnetor.Mde.Next.Builders.MdeBelegBuilderBase(nav, new MdeBelegartenItem { Kennzeichen = "T" }), nav);
+            var request = new belnetor.Mde.Next.Services.MitarbeiterService(nav).RequestMitarbeiter(validator, false);
+            await WaitFor<MitarbeiterLoginPage>();
+            Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("E0040150", "K-4711")));
+            Assert.Same(request, await Task.WhenAny(request, Task.Delay(10000)));
+            Assert.Equal(("4711", "MUSTER"), (request.Result.Nummer, request.Result.Matchcode));
+            await WaitFor<BelegartPage>();
         }
     }
 }
