@@ -81,10 +81,15 @@ namespace MdeNextApp.Tests
             File.WriteAllText(Path.Combine(app.DataDir, "device", "usr1CurrentBeleg.txt"), "{\"MdeBelegkennzeichen\":\"UM\"}");
             await SwitchTileGroup(true);
             await Logout();
+            var messages = Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages;
+            var before = messages.Count;
             try
             {
                 Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("04A1B2C3", "CARD-USR1")));
                 var tiles = await WaitFor<BelegartenAnzeigeGruppePage>();
+                for (var i = 0; i < 50 && messages.Count == before; i++) await Task.Delay(100);   // the login's sync, then the restore
+                await Task.Delay(300);
+                Assert.DoesNotContain(messages.Skip(before), m => m.BackgroundColor == (Color)Application.Current.Resources["Error"]);
                 Assert.Equal("usr1", SettingsService.MdeUser.UserName);
                 using (var server = app.Server())
                     Assert.Equal("usr1", server.QuerySingle<string>("select Bearbeiter from abaMDEGeraete where MachineID = 'HEADLESS-01'"));

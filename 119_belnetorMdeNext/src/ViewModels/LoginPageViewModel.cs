@@ -226,7 +226,7 @@ namespace belnetor.Mde.Next.ViewModels
                     if (letzterBeleg != null)
                     {
                         var belegart = MdeBelegartenData.Get(SettingsService.LocalConnection,
-                            null, new Dictionary<string, object>() { { nameof(MdeBelegartenItem.Kennzeichen), letzterBeleg.MdeBelegkennzeichen } }).FirstOrDefault();
+                            null, new Dictionary<string, object>() { { nameof(MdeBelegartenItem.Kennzeichen), letzterBeleg.MdeBelegkennzeichen }, { "Mandant", SettingsService.SelectedConnection.ManId } }).FirstOrDefault();
                         if (belegart != null && (belegart.MengenVorschlagModus & 8) != 0)
                         {
                             belegart.Artikeln.Clear();
