@@ -145,6 +145,24 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task IdleUserWhoDeclinesStaysLoggedOn()
+        {
+            var login = await Logout();
+            try
+            {
+                await Login(login, "usr4", "pw-usr4");
+                var timeout = app.App.UserActivityService.TimeoutAction();
+                for (var i = 0; i < 50 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
+                    await Task.Delay(100);
+                ((DialogBasePopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last()).NoCommand.Execute(null);
+                await timeout;
+                Assert.IsType<BelegartPage>(app.Top);
+                Assert.Equal("usr4", SettingsService.MdeUser.UserName);
+            }
+            finally { await Login(await Logout()); }
+        }
+
+        [Fact]
         public async Task WorkstationIsSwitchedFromTheMenu()
         {
             var switching = Flyout.ChangeArbeitsplatz_ClickedAsync();

@@ -25,9 +25,9 @@ VALUES ('USR', 'Umbuchung usr1', -1, 1, 0, -1, 91, 3, 0)
 GO
 INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, Aktiv) VALUES (1, 'USR', 'usr1', 'AP1', -1)
 GO
--- usr4: a badge without auto login (the password is still asked for)
+-- usr4: a badge without auto login (the password is still asked for); logged off idle only when it agrees
 INSERT INTO abaMdeUser (UserName, Description, Password, Aktiv, Kartennummer, AutoAnmeldungModus, AutoAbmeldungModus, AutoAbmeldungMinutes, Sprache)
-VALUES ('usr4', 'Badge and password', 'pw-usr4', -1, 'card-usr4', 0, 0, 0, 'de-DE')
+VALUES ('usr4', 'Badge and password', 'pw-usr4', -1, 'card-usr4', 0, 1, 5, 'de-DE')
 GO
 INSERT INTO abaMdeBelegartenUser (Mandant, Kennzeichen, UserName, Arbeitsplatz, Aktiv) VALUES (1, 'UM', 'usr4', 'AP1', -1)
 GO
