@@ -12,10 +12,7 @@ INSERT INTO abaWaage (Mandant, WaageId, Waage, ProviderName, ConnectionString, M
 VALUES (1, 918, 'Waage MSC', 'belnetor.Waage.MettlerToledo, belnetor.Waage.MettlerToledo.ICSS4__ICS6__TCPIPProvider', 'IPAddress=127.0.0.1;Port=1;Timeout=3000;WaageNummer=1', 60, 'kg', 3, -1)
 GO
 -- A document of mde1 (device MSC-DEV) that the server could not book: it carries an error (my captured
--- documents, clear error). mde1's list reads the shipped view of captured documents, which gives status and
--- position count (the server tests' view abavwTestErfassteBelege has neither).
-UPDATE abaMdeUser SET IstBelegView = 'abavwMdeErfassteBelege' WHERE UserName = 'mde1'
-GO
+-- documents, clear error).
 INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Empfaenger, Belegdatum, Referenznummer, MdeErfasser, IstSollBeleg, IstVerarbeitet, Status, MdeFehler)
 VALUES ('MSC-DEV', 1, 918, 918001, 'UM', 'Einlagerung', 'MSC-Lager', '2026-12-17', 'MSC-R1', 'mde1', 0, 0, 3, 'Lagerplatz MSC-01 gesperrt')
 GO
