@@ -1,12 +1,5 @@
-using System.Linq;
-using System.Threading.Tasks;
-using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
 using Rg.Plugins.Popup.Services;
 using Xamarin.CommunityToolkit.Extensions;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -14,40 +7,10 @@ namespace MdeNextApp.Tests
     [Collection("app")]
     public class AbfJobTests(AppFixture app)
     {
-        // Bin, article and quantity on the capture page, as a person scans and types them.
-        async Task<PositionErfassungViewModel> Capture(string bin, string article, string menge)
-        {
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);   // the page first suggests the next target position
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-            vm.VENummer = vm.VENummerScanned = article;
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.Menge = menge;
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
-            return vm;
-        }
-
-        async Task Save(PositionErfassungViewModel vm)
-        {
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
-        }
-
         [Fact]
         public async Task GoodsReceiptAgainstAPurchaseProcessIsCapturedAndSaved()
         {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AEK" });   // as a favourite tap: the handler loads the type by its Kennzeichen
+            await app.OpenByKennzeichen("AEK");
             var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
             vorgang.VorgangCaption = "9601";   // the process number, as scanned from the delivery note
             await vorgang.SetCommand.ExecuteAsync();
@@ -55,15 +18,13 @@ namespace MdeNextApp.Tests
             await vorgang.ApplyCommand.ExecuteAsync();
 
             // the document type's server event refuses 12 pieces; 8 are taken
-            var vm = await Capture("ABF-01", "ABF-1", "12");
+            var vm = await app.CapturePosition("ABF-01", "ABF-1", "12");
             var popup = (DialogBasePopUpPage)PopupNavigation.Instance.PopupStack.Last();
             Assert.Equal("Menge 12 zu groß für ABF-1", popup.Message);
             await AppFixture.ConfirmYes();
             Assert.Empty(vm.MdeBuilder.MdeBeleg.Positionen);
-            vm.Menge = "8";
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
-            await Save(vm);
+            await app.EnterMenge(vm, "8");
+            await app.SaveAndConfirm(vm);
 
             using var server = app.Server();
             var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'AEK'");
@@ -78,20 +39,17 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task PickingOfASalesProcessTakesTheOpenQuantityFromTheBin()
         {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AVK" });
+            await app.OpenByKennzeichen("AVK");
             var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
             vorgang.VorgangCaption = "9602";
             await vorgang.SetCommand.ExecuteAsync();
             await vorgang.ApplyCommand.ExecuteAsync();
             // more than the bin holds is refused (the document type checks the stock); the open 3 are taken
-            var vm = await Capture("ABF-01", "ABF-1", "25");
+            var vm = await app.CapturePosition("ABF-01", "ABF-1", "25");
             Assert.Equal("Fehler: Menge ist größer als Lagerbestand", VisualElementExtension.Messages.Last().Text);
             Assert.Empty(vm.MdeBuilder.MdeBeleg.Positionen);
-            vm.Menge = "3";
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
-            await Save(vm);
+            await app.EnterMenge(vm, "3");
+            await app.SaveAndConfirm(vm);
 
             using var server = app.Server();
             var beleg = server.QuerySingle("select MdeBelID, VorgangID, Empfaenger, ReferenzTyp from abaMdeBelege where MachineID = 'HEADLESS-01' and MdeBelegkennzeichen = 'AVK'");
@@ -104,8 +62,7 @@ namespace MdeNextApp.Tests
         // Type AWE: the list of target documents, a tap on 9603, the start bin of the route.
         async Task OpenTargetDocument9603()
         {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "AWE" });
+            await app.OpenByKennzeichen("AWE");
             var list = (SelectItemBaseViewModel<MdeBelegListItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
             await Task.Delay(500);
             list.SubmitItem(list.Data.Single(d => d.MdeBelID == 9603));
@@ -118,14 +75,13 @@ namespace MdeNextApp.Tests
         public async Task GoodsReceiptAgainstATargetDocumentLocksItAndFollowsTheServersRoute()
         {
             await OpenTargetDocument9603();
-            var page = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);
+            var page = await app.OpenCapture();
 
             using var server = app.Server();
             const string target = "select InBearbeitung, IstBearbeitet from abaMdeBelege where MachineID = 'SERVER' and MdeBelID = 9603";
             Assert.Equal("mde1", server.QuerySingle(target).InBearbeitung);   // locked for the user while captured
             Assert.Equal((1, 9601), (page.MdeBelegPosition.SollBelegPosition.MdeBelPosID, page.MdeBelegPosition.LagerPlatzID));   // the route's next position
-            await Save(await Capture("ABF-01", "ABF-1", "6"));
+            await app.SaveAndConfirm(await app.CapturePosition("ABF-01", "ABF-1", "6"));
 
             var after = server.QuerySingle(target);
             Assert.Equal((null, -1L), ((string)after.InBearbeitung, (long)after.IstBearbeitet));   // released, marked as worked on
@@ -138,7 +94,7 @@ namespace MdeNextApp.Tests
         public async Task CancellingACaptureReleasesTheTargetDocumentAndDropsItsScannedPositions()
         {
             await OpenTargetDocument9603();
-            var vm = await Capture("ABF-01", "ABF-1", "4");
+            var vm = await app.CapturePosition("ABF-01", "ABF-1", "4");
             var mdeBelId = vm.MdeBuilder.MdeBeleg.MdeBelID;
             using var server = app.Server();
             const string scanned = "select count(*) from abaTmpMDEGescanntePositionen where MachineID = 'HEADLESS-01' and MdeBelID = @mdeBelId";

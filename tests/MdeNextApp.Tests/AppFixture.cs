@@ -1,20 +1,23 @@
+// the namespaces every test file of the app uses
+global using System.Linq;
+global using System.Threading.Tasks;
+global using belnetor.Mde.Next.Data;
+global using belnetor.Mde.Next.ViewModels;
+global using belnetor.Mde.Next.Views;
+global using Dapper;
+global using Xunit;
 using System;
 using System.Collections;
 using System.IO;
-using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Net.Http.Json;
 using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using System.Threading;
-using System.Threading.Tasks;
 using belnetor.Mde.Next;
 using belnetor.Mde.Next.Headless;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
 using Xamarin.Forms;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -111,6 +114,93 @@ namespace MdeNextApp.Tests
             for (var i = 0; i < 100 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is DialogBasePopUpPage); i++)
                 await Task.Delay(100);
             ((DialogBasePopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last()).YesCommand.Execute(null);
+        }
+
+        /// <summary>Taps a document type by its Kennzeichen, as a favourite tap does (the handler loads the type by its Kennzeichen).</summary>
+        public async Task OpenByKennzeichen(string kennzeichen)
+        {
+            var types = await WaitFor<BelegartPage>();
+            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kennzeichen });
+        }
+
+        /// <summary>The capture page's view model, once the page has suggested the next position (and cleared its fields).</summary>
+        public async Task<PositionErfassungViewModel> OpenCapture()
+        {
+            var vm = (PositionErfassungViewModel)(await WaitFor<ErfassungPositionenPage>()).BindingContext;
+            await Task.Delay(1500);
+            return vm;
+        }
+
+        /// <summary>Taps the document type by its Kennzeichen, then the capture page it opens.</summary>
+        public async Task<PositionErfassungViewModel> OpenCapture(string kennzeichen)
+        {
+            await OpenByKennzeichen(kennzeichen);
+            return await OpenCapture();
+        }
+
+        /// <summary>A scanned bin, confirmed in the list the app opens; what the app shows next is the caller's.</summary>
+        public async Task ScanBin(PositionErfassungViewModel vm, string bin)
+        {
+            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
+            vm.SubmitLagerPlatzCommand.Execute(null);
+            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await WaitFor<SearchableSelectItemPage>()).BindingContext;
+            await Task.Delay(300);
+            bins.SubmitCommand.Execute(null);
+        }
+
+        /// <summary>A scanned bin, confirmed in the list, back on the capture page.</summary>
+        public async Task EnterBin(PositionErfassungViewModel vm, string bin)
+        {
+            await ScanBin(vm, bin);
+            await WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(500);
+        }
+
+        /// <summary>A scanned article (or SSCC); then <paramref name="wait"/> ms for the page to take it.</summary>
+        public async Task EnterArticle(PositionErfassungViewModel vm, string article, int wait = 1000)
+        {
+            vm.VENummer = vm.VENummerScanned = article;
+            vm.SubmitArtikelCommand.Execute(null);
+            await Task.Delay(wait);
+        }
+
+        /// <summary>A typed quantity (null: the one the page suggested) confirmed; then <paramref name="wait"/> ms for the position.</summary>
+        public async Task EnterMenge(PositionErfassungViewModel vm, string menge = null, int wait = 1000)
+        {
+            if (menge != null) vm.Menge = menge;
+            vm.HandleMengeInputCommand.Execute(null);
+            await Task.Delay(wait);
+        }
+
+        /// <summary>One position: bin, article, quantity (then <paramref name="wait"/> ms).</summary>
+        public async Task EnterPosition(PositionErfassungViewModel vm, string bin, string article, string menge, int wait = 1000)
+        {
+            await EnterBin(vm, bin);
+            await EnterArticle(vm, article);
+            await EnterMenge(vm, menge, wait);
+        }
+
+        /// <summary>The capture page the app opened, and one position on it.</summary>
+        public async Task<PositionErfassungViewModel> CapturePosition(string bin, string article, string menge)
+        {
+            var vm = await OpenCapture();
+            await EnterPosition(vm, bin, article, menge);
+            return vm;
+        }
+
+        /// <summary>The save button, its question answered yes; what the app opens next is the caller's.</summary>
+        public async Task SaveBeleg(PositionErfassungViewModel vm)
+        {
+            vm.SaveBelegCommand.Execute(null);
+            await ConfirmYes();
+        }
+
+        /// <summary>Saves the document and waits until the workflow is back on the document-type page.</summary>
+        public async Task SaveAndConfirm(PositionErfassungViewModel vm)
+        {
+            await SaveBeleg(vm);
+            await WaitFor<BelegartPage>();
+            await Task.Delay(500);
         }
 
         /// <summary>The server's database (SQLite file of the SQL Server stand-in).</summary>

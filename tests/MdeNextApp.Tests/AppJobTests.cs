@@ -1,20 +1,13 @@
 using System;
 using System.Collections;
-using System.Linq;
-using System.Threading.Tasks;
 using belnetor.Extensions.Data;
 using belnetor.Extensions.Data.FromSage;
 using Xamarin.Forms;
 using belnetor.Mde.Next;
 using belnetor.Mde.Next.Builders;
-using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Data.Services;
-using belnetor.Mde.Next.ViewModels;
 using belnetor.Mde.Next.Validators;
-using belnetor.Mde.Next.Views;
-using Dapper;
 using Microsoft.Extensions.DependencyInjection;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -49,26 +42,7 @@ namespace MdeNextApp.Tests
         async Task CaptureUM(string bin, string article, string menge)
         {
             await app.OpenBelegart("UM");
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);   // the page first suggests the next position (and clears the fields)
-
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-            vm.VENummer = vm.VENummerScanned = article;
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.Menge = menge;
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
+            await app.SaveAndConfirm(await app.CapturePosition(bin, article, menge));
         }
 
         System.Data.IDbConnection Server() => app.Server();

@@ -1,13 +1,6 @@
 using System;
-using System.Linq;
-using System.Threading.Tasks;
-using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
 using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -15,41 +8,12 @@ namespace MdeNextApp.Tests
     [Collection("app")]
     public class ChargeJobTests(AppFixture app)
     {
-        // Starts a document type by its Kennzeichen as the document-type page's tap does (it loads the type again by Kennzeichen).
-        async Task<PositionErfassungViewModel> Start(string kennzeichen)
-        {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kennzeichen });
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);
-            return vm;
-        }
-
-        // Bin (confirmed in the list the app opens), article and quantity, as on the capture page.
-        async Task Capture(PositionErfassungViewModel vm, string bin, string article, string menge)
-        {
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-            vm.VENummer = vm.VENummerScanned = article;
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.Menge = menge;
-            vm.HandleMengeInputCommand.Execute(null);
-        }
-
+        // Back on the capture page from the position's own pages, then saved.
         async Task Save(PositionErfassungViewModel vm)
         {
             await app.WaitFor<ErfassungPositionenPage>();
             await Task.Delay(1000);
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
+            await app.SaveAndConfirm(vm);
         }
 
         // The analysis page: one value typed into its (only) field, then confirmed.
@@ -73,8 +37,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task BatchCaptureBooksAnExistingAndANewBatchWithAnalyses()
         {
-            var vm = await Start("SUBCH");
-            await Capture(vm, "SUB-01", "SUB-CH", "5");
+            var vm = await app.OpenCapture("SUBCH");
+            await app.EnterPosition(vm, "SUB-01", "SUB-CH", "5", wait: 0);
 
             var chargen = (ChargeBestandViewModel)(await Wait<ChargenPage>()).BindingContext;
             // existing batch SUB-C1: 3 pieces, analysis 11,5
@@ -111,8 +75,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task SerialCaptureRefusesASerialInStockAndBooksNewOnes()
         {
-            var vm = await Start("SUBSN");
-            await Capture(vm, "SUB-01", "SUB-SN", "2");
+            var vm = await app.OpenCapture("SUBSN");
+            await app.EnterPosition(vm, "SUB-01", "SUB-SN", "2", wait: 0);
 
             var sn = (SeriennummernViewModel)(await Wait<SeriennummerPage>()).BindingContext;
             await Task.Delay(300);
@@ -139,14 +103,9 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task PalletCaptureTakesTheChosenPalletOutOfAPalletInPallet()
         {
-            var vm = await Start("SUBPAL");
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
-            await Wait<ErfassungPositionenPage>();
-            await Task.Delay(500);
-            vm.VENummer = vm.VENummerScanned = "00340000000000000900";   // SSCC of the master pallet
-            vm.SubmitArtikelCommand.Execute(null);
+            var vm = await app.OpenCapture("SUBPAL");
+            await app.EnterBin(vm, "SUB-01");
+            await app.EnterArticle(vm, "00340000000000000900", wait: 0);   // SSCC of the master pallet
 
             var select = (PaletteSelectViewModel)(await Wait<PaletteSelectPage>()).BindingContext;
             select.SelectedObject = select.PalettenShowList.Single(p => p.VeNummer == "340000000000000901" && p.Artikelnummer == "SUB-PA");
@@ -166,8 +125,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task ColliCaptureWeighsEachPackageAndAsksThePositionsLoadCarrier()
         {
-            var vm = await Start("SUBCO");
-            await Capture(vm, "SUB-01", "SUB-CO", "9,5");   // the quantity typed is the first package's weight
+            var vm = await app.OpenCapture("SUBCO");
+            await app.EnterPosition(vm, "SUB-01", "SUB-CO", "9,5", wait: 0);   // the quantity typed is the first package's weight
 
             var colli = (ErfassungColliListViewModel)(await Wait<ErfassungColliPage>()).BindingContext;
             await Task.Delay(300);
@@ -200,10 +159,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task BinPalletsOfAnArticleArePickedOnTheMultiSelectPage()
         {
-            var vm = await Start("SUBPM");
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "SUB-01";
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            ((SelectItemBaseViewModel<LagerplaetzeItem>)(await Wait<SearchableSelectItemPage>()).BindingContext).SubmitCommand.Execute(null);
+            var vm = await app.OpenCapture("SUBPM");
+            await app.ScanBin(vm, "SUB-01");
             // the articles on the bin: SUB-PB
             var articles = (await Wait<ListViewPage>()).FindByName<ListView>("ViewList");
             await Task.Delay(300);

@@ -1,14 +1,7 @@
 using System;
 using System.IO;
-using System.Linq;
-using System.Threading.Tasks;
 using belnetor.Mde.Next.Controls;
-using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
 using Xamarin.Forms;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -23,24 +16,12 @@ namespace MdeNextApp.Tests
         // and captures bin, article and quantity on the capture page.
         async Task<PositionErfassungViewModel> Capture(string kz, string bin, string article, string menge, Func<Task> afterArticle = null)
         {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = kz });
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-            vm.VENummer = vm.VENummerScanned = article;
-            vm.SubmitArtikelCommand.Execute(null);
+            var vm = await app.OpenCapture(kz);
+            await app.EnterBin(vm, bin);
+            await app.EnterArticle(vm, article, wait: 0);
             if (afterArticle != null) await afterArticle();
             await Task.Delay(1000);
-            vm.Menge = menge;
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
+            await app.EnterMenge(vm, menge);
             return vm;
         }
 
@@ -110,8 +91,7 @@ namespace MdeNextApp.Tests
             await app.WaitFor<ErfassungPositionenPage>();
 
             // save: the type asks for its header user field, then for the signature
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
+            await app.SaveBeleg(vm);
             await FillUserField("LS-4711");
             var sign = await app.WaitFor<SignaturePadPage>();
             sign.UnterschriftKlartext = "M. Muster";
@@ -142,8 +122,7 @@ namespace MdeNextApp.Tests
                 Assert.IsType<UserFieldsPage>(app.Top);
                 await FillUserField("Nass");
             });
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
+            await app.SaveBeleg(vm);
             await FillUserField("LS-0001");
             (await app.WaitFor<SignaturePadPage>()).SendBackButtonPressed();
 
@@ -174,8 +153,7 @@ namespace MdeNextApp.Tests
             await app.WaitFor<ErfassungPositionenPage>();
             await Task.Delay(1000);
             Assert.Equal(("EX-2", "95"), (vm.MdeBelegPosition.Artikelnummer, vm.Menge));   // suggested from the type's article list
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
+            await app.EnterMenge(vm);
 
             // the position list shows both; EX-2 is deleted there, then a new position is asked for
             vm.ShowPositionsCommand.Execute(null);
@@ -229,10 +207,7 @@ namespace MdeNextApp.Tests
             kopf.SubmitCommand.Execute(null);
             await app.WaitFor<ErfassungPositionenPage>();
 
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
+            await app.SaveAndConfirm(vm);
             using var server = app.Server();
             Assert.Equal("LS-0815", server.QuerySingle<string>("select USER_EXLieferschein from abaMdeBelege where MdeBelegkennzeichen = 'EXP' and MachineID = 'HEADLESS-01'"));
             var pos = server.Query("select p.Artikelnummer, p.Menge, p.Memo from abaMdeBelegePositionen p join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID "
@@ -243,15 +218,8 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task BinStockOffersSeveralArticlesAtOnce()
         {
-            var types = await app.WaitFor<BelegartPage>();
-            types.BelegartTapped(new MdeBelegartenItem { Kennzeichen = "EXM" });
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "EX-01";
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
+            var vm = await app.OpenCapture("EXM");
+            await app.ScanBin(vm, "EX-01");
 
             // the bin's stock to choose from: both articles are taken
             var choice = (ArtikelMultiSelectViewModel)(await app.WaitFor<ArtikelMultiSelectPage>()).BindingContext;
@@ -266,14 +234,9 @@ namespace MdeNextApp.Tests
             foreach (var menge in new[] { "97", "98" })
             {
                 captured.Add(vm.MdeBelegPosition.Artikelnummer);
-                vm.Menge = menge;
-                vm.HandleMengeInputCommand.Execute(null);
-                await Task.Delay(1000);
+                await app.EnterMenge(vm, menge);
             }
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
+            await app.SaveAndConfirm(vm);
 
             Assert.Equal(new[] { "EX-1", "EX-2" }, captured);
             using var server = app.Server();

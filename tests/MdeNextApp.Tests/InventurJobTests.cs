@@ -1,11 +1,3 @@
-using System.Linq;
-using System.Threading.Tasks;
-using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
-using Xunit;
-
 namespace MdeNextApp.Tests
 {
     /// <summary>Inventory count (APP-08) and special documents (APP-10) on the started app against the started server (seed-inv.sql).</summary>
@@ -25,14 +17,7 @@ namespace MdeNextApp.Tests
         {
             await app.OpenBelegart("INV");
             await Tap<MdeBelegListItem>(l => l.ReferenzBelID == 9401);
-            return await Capture();
-        }
-
-        async Task<PositionErfassungViewModel> Capture()
-        {
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);   // the page first suggests the next position
-            return vm;
+            return await app.OpenCapture();
         }
 
         // The bin from the list the bin button opens (for the inventory type: the bins of the count list).
@@ -48,44 +33,12 @@ namespace MdeNextApp.Tests
             return offered;
         }
 
-        // A scanned bin, confirmed in the list the app opens.
-        async Task ScanBin(PositionErfassungViewModel vm, string bin)
-        {
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-        }
-
-        async Task ArticleAndQuantity(PositionErfassungViewModel vm, string article, string menge)
-        {
-            vm.VENummer = vm.VENummerScanned = article;
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.Menge = menge;
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
-        }
-
-        // Save: the capture page and the document-type page close, the document-type page opens again.
-        async Task Save(PositionErfassungViewModel vm)
-        {
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
-        }
-
         // Save on the inventory type: the next document of the count list opens (its capture page).
         async Task<PositionErfassungViewModel> SaveAndNext(PositionErfassungViewModel vm)
         {
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
+            await app.SaveBeleg(vm);
             for (var i = 0; i < 100 && (app.Top as ErfassungPositionenPage)?.BindingContext is var next && (next == null || next == vm); i++) await Task.Delay(100);
-            return await Capture();
+            return await app.OpenCapture();
         }
 
         // The back key on the capture page (nothing captured): the workflow ends on the document-type page.
@@ -104,7 +57,8 @@ namespace MdeNextApp.Tests
         {
             var vm = await OpenCountList();
             var offered = await SelectBin(vm, "INV-01");
-            await ArticleAndQuantity(vm, "INV-1", "18");
+            await app.EnterArticle(vm, "INV-1");
+            await app.EnterMenge(vm, "18");
             var next = await SaveAndNext(vm);   // the next document stays on count list 9401, not asked again
             Assert.Equal(("9401", 0), (next.MdeBuilder.MdeBeleg.Empfaenger, next.MdeBuilder.MdeBeleg.Positionen.Count));
             await Close();
@@ -119,7 +73,7 @@ namespace MdeNextApp.Tests
         public async Task ABinOutsideTheCountListIsRefusedAndAnEmptyBinIsCountedAsEmpty()
         {
             var vm = await OpenCountList();
-            await ScanBin(vm, "INV-02");
+            await app.EnterBin(vm, "INV-02");
             Assert.Null(vm.MdeBelegPosition.Lagerplatz);
             Assert.Equal("", vm.Kurzbezeichnung);
             lock (Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages)   // the error the person sees
@@ -140,10 +94,7 @@ namespace MdeNextApp.Tests
         public async Task SpecialDocumentCapturesAPositionAndSavesItOnTheServer()
         {
             await app.OpenBelegart("INVS");
-            var vm = await Capture();
-            await ScanBin(vm, "INV-02");
-            await ArticleAndQuantity(vm, "INV-1", "4");
-            await Save(vm);
+            await app.SaveAndConfirm(await app.CapturePosition("INV-02", "INV-1", "4"));
 
             using var server = app.Server();
             var pos = server.QuerySingle(Saved, new { kz = "INVS", bin = 9402 });

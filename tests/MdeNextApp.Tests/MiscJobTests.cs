@@ -1,18 +1,11 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Linq;
 using System.Net;
 using System.Net.Sockets;
-using System.Threading.Tasks;
-using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Services;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
 using belnetor.Stubs.WaageStandIn;
-using Dapper;
 using Xamarin.Forms;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -44,26 +37,13 @@ namespace MdeNextApp.Tests
                     new { cs = $"IPAddress=127.0.0.1;Port={scale.Port};Timeout=3000;WaageNummer=1" });
 
             await app.OpenBelegart("UM");
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = "MSC-01";
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-            vm.VENummer = vm.VENummerScanned = "MSC-1";
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.Menge = "0001" + "918" + "001" + "000" + "000000000";   // ident, scale, weigh, no print/memo, protocol
-            vm.HandleMengeInputCommand.Execute(null);
+            var vm = await app.OpenCapture();
+            await app.EnterBin(vm, "MSC-01");
+            await app.EnterArticle(vm, "MSC-1");
+            await app.EnterMenge(vm, "0001" + "918" + "001" + "000" + "000000000", wait: 0);   // ident, scale, weigh, no print/memo, protocol
             for (var i = 0; i < 100 && vm.MdeBuilder.MdeBeleg.Positionen.Count == 0; i++) await Task.Delay(100);
             await Task.Delay(500);
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await app.WaitFor<BelegartPage>();
-            await Task.Delay(500);
+            await app.SaveAndConfirm(vm);
 
             Assert.NotEmpty(scale.Received);
             using var db = app.Server();

@@ -1,14 +1,7 @@
 using System.Collections;
-using System.Linq;
-using System.Threading.Tasks;
 using belnetor.Mde.Next.Builders;
-using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Validators;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
 using Xamarin.Forms;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
@@ -53,31 +46,6 @@ namespace MdeNextApp.Tests
         // Back at AP1, where the other jobs run.
         Task Back() => AtWorkstation("AP1");
 
-        async Task<PositionErfassungViewModel> Capture()
-        {
-            var vm = (PositionErfassungViewModel)(await app.WaitFor<ErfassungPositionenPage>()).BindingContext;
-            await Task.Delay(1500);   // the page first suggests the next position
-            return vm;
-        }
-
-        async Task EnterBin(PositionErfassungViewModel vm, string bin)
-        {
-            vm.Kurzbezeichnung = vm.KurzbezeichnungScanned = bin;
-            vm.SubmitLagerPlatzCommand.Execute(null);
-            var bins = (SelectItemBaseViewModel<LagerplaetzeItem>)(await app.WaitFor<SearchableSelectItemPage>()).BindingContext;
-            await Task.Delay(300);
-            bins.SubmitCommand.Execute(null);
-            await app.WaitFor<ErfassungPositionenPage>();
-            await Task.Delay(500);
-        }
-
-        async Task Save(PositionErfassungViewModel vm)
-        {
-            vm.SaveBelegCommand.Execute(null);
-            await AppFixture.ConfirmYes();
-            await Task.Delay(1000);
-        }
-
         const string Saved = "select b.FaBelID, b.MdeBelegkennzeichen, p.Artikelnummer, p.Menge, p.LagerPlatzID from abaMdeBelegePositionen p "
             + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where b.MdeBelegkennzeichen = @kz";
 
@@ -95,15 +63,9 @@ namespace MdeNextApp.Tests
             Assert.Equal("15 Stk", fa.MengeToProduceRest);
             await fa.ApplyFaBelegCommand.ExecuteAsync();
 
-            var vm = await Capture();
-            await EnterBin(vm, "PPS-01");
-            vm.VENummer = vm.VENummerScanned = "PPS-F1";
-            vm.SubmitArtikelCommand.Execute(null);
+            var vm = await app.CapturePosition("PPS-01", "PPS-F1", "4");
+            await app.SaveBeleg(vm);
             await Task.Delay(1000);
-            vm.Menge = "4";
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1000);
-            await Save(vm);
             // the type keeps the order (MultiBelegModus 2): the next document opens on 9201 at once
             var next = app.Top;
             for (var i = 0; i < 50 && !(next is ErfassungPositionenPage && next.BindingContext != vm); i++) { await Task.Delay(100); next = app.Top; }
@@ -125,15 +87,13 @@ namespace MdeNextApp.Tests
             await fa.SetFaBelegCommand.ExecuteAsync();
             await fa.ApplyFaBelegCommand.ExecuteAsync();
 
-            var vm = await Capture();
-            await EnterBin(vm, "PPS-01");
-            vm.VENummer = vm.VENummerScanned = "PPS-M1";
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1500);
+            var vm = await app.OpenCapture();
+            await app.EnterBin(vm, "PPS-01");
+            await app.EnterArticle(vm, "PPS-M1", wait: 1500);
             var suggested = vm.Menge;   // 40 to issue, 8 issued of which 2 reported as waste: 34 open
-            vm.HandleMengeInputCommand.Execute(null);
+            await app.EnterMenge(vm);
+            await app.SaveBeleg(vm);
             await Task.Delay(1000);
-            await Save(vm);
             await Finished();
             await Back();
 
@@ -150,19 +110,11 @@ namespace MdeNextApp.Tests
             fa.FaBelId = "9201";
             await fa.ApplyFaBelegCommand.ExecuteAsync();
 
-            var vm = await Capture();
-            await EnterBin(vm, "PPS-01");
-            vm.VENummer = vm.VENummerScanned = "PPS-M1";
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1000);
-            vm.Menge = "2";
-            vm.HandleMengeInputCommand.Execute(null);
-            await Task.Delay(1500);
+            var vm = await app.OpenCapture();
+            await app.EnterPosition(vm, "PPS-01", "PPS-M1", "2", wait: 1500);
             var start = (await app.WaitFor<ErfassungPositionenPage>()).FindByName<Button>("OnlineProduktionStartButton");
             var shownForMaterial = start.IsVisible;
-            vm.VENummer = vm.VENummerScanned = "PPS-F1";   // the production article offers the start
-            vm.SubmitArtikelCommand.Execute(null);
-            await Task.Delay(1500);
+            await app.EnterArticle(vm, "PPS-F1", wait: 1500);   // the production article offers the start
             Assert.True(start.IsVisible && !shownForMaterial);
             start.Command.Execute(null);
             for (var i = 0; i < 2; i++)   // target bin of the article, then of the last position
@@ -174,7 +126,8 @@ namespace MdeNextApp.Tests
                 await app.WaitFor<ErfassungPositionenPage>();
             }
             await Task.Delay(1000);
-            await Save(vm);
+            await app.SaveBeleg(vm);
+            await Task.Delay(1000);
             await Finished();
             await Back();
 

@@ -1,19 +1,12 @@
 using System.Collections;
 using System.IO;
-using System.Linq;
-using System.Threading.Tasks;
 using belnetor.Mde.Next;
 using belnetor.Mde.Next.Controls;
-using belnetor.Mde.Next.Data;
 using belnetor.Mde.Next.Data.Services;
 using belnetor.Mde.Next.Headless;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
 using Microsoft.Extensions.DependencyInjection;
 using Plugin.NFC;
 using Xamarin.Forms;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {

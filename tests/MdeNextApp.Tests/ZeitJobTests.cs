@@ -1,11 +1,4 @@
-using System.Linq;
-using System.Threading.Tasks;
 using belnetor.Mde.Next;
-using belnetor.Mde.Next.Data;
-using belnetor.Mde.Next.ViewModels;
-using belnetor.Mde.Next.Views;
-using Dapper;
-using Xunit;
 
 namespace MdeNextApp.Tests
 {
