@@ -97,7 +97,20 @@ namespace MdeNextApp.Tests
                 if (Top is T page) return page;
                 await Task.Delay(100);
             }
-            throw new TimeoutException($"{typeof(T).Name} did not open (showing {Top.GetType().Name})");
+            throw new TimeoutException($"{typeof(T).Name} did not open (showing {Top.GetType().Name}): {Shown}");
+        }
+
+        // The messages the app showed the person: toasts and open popups.
+        public static string Shown => string.Join(" | ", Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages.Select(m => m.Text)
+            .Concat(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.OfType<DialogBasePopUpPage>().Select(p => p.Message)));
+
+        /// <summary>Picks an entry of the list page the app opened (as a tap on it), once the list holds it.</summary>
+        public async Task Pick<T>(Func<T, bool> which)
+        {
+            var list = (await WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
+            for (var i = 0; i < 50 && !(list.ItemsSource is IEnumerable items && items.Cast<object>().OfType<T>().Any(which)); i++)
+                await Task.Delay(100);
+            list.SelectedItem = ((IEnumerable)list.ItemsSource).Cast<T>().First(which);
         }
 
         /// <summary>Taps a document type on the document-type page, as a person starts its workflow.</summary>

@@ -19,20 +19,11 @@ namespace MdeNextApp.Tests
         // The analysis page: one value typed into its (only) field, then confirmed.
         async Task EnterAnalysis(string value)
         {
-            var page = await Wait<ChargenAnalysenPage>();
+            var page = await app.WaitFor<ChargenAnalysenPage>();
             var entry = page.FindByName<StackLayout>("UserStack").Children.OfType<belnetor.Mde.Next.Controls.IconedEntry>().Single();
             entry.Text = value;
             page.SubmitCommand.Execute(null);
         }
-
-        // Waits for a page; a timeout names what the app showed the person.
-        async Task<T> Wait<T>() where T : Page
-        {
-            try { return await app.WaitFor<T>(); }
-            catch (TimeoutException e) { throw new TimeoutException(e.Message + ": " + Messages()); }
-        }
-
-        static string Messages() => string.Join(" | ", VisualElementExtension.Messages.Select(m => m.Text));
 
         [Fact]
         public async Task BatchCaptureBooksAnExistingAndANewBatchWithAnalyses()
@@ -40,24 +31,24 @@ namespace MdeNextApp.Tests
             var vm = await app.OpenCapture("SUBCH");
             await app.EnterPosition(vm, "SUB-01", "SUB-CH", "5", wait: 0);
 
-            var chargen = (ChargeBestandViewModel)(await Wait<ChargenPage>()).BindingContext;
+            var chargen = (ChargeBestandViewModel)(await app.WaitFor<ChargenPage>()).BindingContext;
             // existing batch SUB-C1: 3 pieces, analysis 11,5
             var existing = chargen.ChargeBestands.Single(c => c.Charge.Charge == "SUB-C1");
             existing.SwithViewCommand.Execute(null);
-            var charge = (ChargeBestandItemViewModel)(await Wait<ChargePage>()).BindingContext;
+            var charge = (ChargeBestandItemViewModel)(await app.WaitFor<ChargePage>()).BindingContext;
             charge.MengeShown = "3";
             charge.SetMengeCommand.Execute(null);
             await EnterAnalysis("11,5");
-            await Wait<ChargenPage>();
+            await app.WaitFor<ChargenPage>();
             // a new batch SUB-C2 with the rest, 2 pieces, analysis 13
             chargen.ChargeFilter = "SUB-C2";
             chargen.AddChargeCommand.Execute(null);
-            var neu = (ChargeNewViewModel)(await Wait<NewChargePage>()).BindingContext;
+            var neu = (ChargeNewViewModel)(await app.WaitFor<NewChargePage>()).BindingContext;
             Assert.Equal(2m, neu.Menge);
             neu.Verfallsdatum = new DateTime(2027, 9, 30);   // the best-before date the new batch asks for
             neu.SubmitCommand.Execute(null);
             await EnterAnalysis("13");
-            await Wait<ChargenPage>();
+            await app.WaitFor<ChargenPage>();
             await Task.Delay(300);
             chargen.SubmitCommand.Execute(null);
             await Save(vm);
@@ -67,7 +58,7 @@ namespace MdeNextApp.Tests
                 + "join abaMdeBelegePositionen p on p.MachineID = c.MachineID and p.MdeBelID = c.MdeBelID and p.MdeBelPosID = c.MdeBelPosID "
                 + "left join abaMdeBelegePositionenReferenzChAnalysen a on a.MachineID = c.MachineID and a.MdeBelID = c.MdeBelID and a.MdeBelPosID = c.MdeBelPosID and a.MdeBelPosChID = c.MdeBelPosChID "
                 + "where p.Artikelnummer = 'SUB-CH' order by c.Charge").ToList();
-            Assert.True(rows.Count == 2, Messages());
+            Assert.True(rows.Count == 2, AppFixture.Shown);
             Assert.Equal(("SUB-C1", 3m, 901L, 11.5m), ((string)rows[0].Charge, (decimal)rows[0].Menge, (long)rows[0].MerkmalID, (decimal)rows[0].IstwertNum));
             Assert.Equal(("SUB-C2", 2m, new DateTime(2027, 9, 30), 13m), ((string)rows[1].Charge, (decimal)rows[1].Menge, (DateTime)rows[1].Verfallsdatum, (decimal)rows[1].IstwertNum));
         }
@@ -78,7 +69,7 @@ namespace MdeNextApp.Tests
             var vm = await app.OpenCapture("SUBSN");
             await app.EnterPosition(vm, "SUB-01", "SUB-SN", "2", wait: 0);
 
-            var sn = (SeriennummernViewModel)(await Wait<SeriennummerPage>()).BindingContext;
+            var sn = (SeriennummernViewModel)(await app.WaitFor<SeriennummerPage>()).BindingContext;
             await Task.Delay(300);
             Assert.Contains("SUB-S0", sn.SeriennummerBestandsGroups.SelectMany(g => g).Select(s => s.Seriennummer));
             var before = VisualElementExtension.Messages.Count;
@@ -107,7 +98,7 @@ namespace MdeNextApp.Tests
             await app.EnterBin(vm, "SUB-01");
             await app.EnterArticle(vm, "00340000000000000900", wait: 0);   // SSCC of the master pallet
 
-            var select = (PaletteSelectViewModel)(await Wait<PaletteSelectPage>()).BindingContext;
+            var select = (PaletteSelectViewModel)(await app.WaitFor<PaletteSelectPage>()).BindingContext;
             select.SelectedObject = select.PalettenShowList.Single(p => p.VeNummer == "340000000000000901" && p.Artikelnummer == "SUB-PA");
             select.ItemSelectedCommand.Execute(null);
             select.SubmitCommand.Execute(null);
@@ -117,7 +108,7 @@ namespace MdeNextApp.Tests
             // the chosen pallet's position and a header for the pallet it came in, both scanned with the master's NVE
             var pal = server.Query("select p.Artikelnummer, p.Menge, r.Versandeinheit, r.GescanntMitVersandeinheit from abaMdeBelegePositionen p join abaMdeBelegePositionenReferenzPal r "
                 + "on r.MachineID = p.MachineID and r.MdeBelID = p.MdeBelID and r.MdeBelPosID = p.MdeBelPosID where r.GescanntMitVersandeinheit = 340000000000000900 order by p.MdeBelPosID").ToList();
-            Assert.True(pal.Count == 2, Messages());
+            Assert.True(pal.Count == 2, AppFixture.Shown);
             Assert.Equal(("SUB-PA", 6m, 340000000000000901L), ((string)pal[0].Artikelnummer, (decimal)pal[0].Menge, (long)pal[0].Versandeinheit));
             Assert.Equal((null, 340000000000000900L), ((string)pal[1].Artikelnummer, (long)pal[1].Versandeinheit));
         }
@@ -128,7 +119,7 @@ namespace MdeNextApp.Tests
             var vm = await app.OpenCapture("SUBCO");
             await app.EnterPosition(vm, "SUB-01", "SUB-CO", "9,5", wait: 0);   // the quantity typed is the first package's weight
 
-            var colli = (ErfassungColliListViewModel)(await Wait<ErfassungColliPage>()).BindingContext;
+            var colli = (ErfassungColliListViewModel)(await app.WaitFor<ErfassungColliPage>()).BindingContext;
             await Task.Delay(300);
             colli.UserInput = "10,25";
             colli.SubmitUserInputCommand.Execute(null);
@@ -136,7 +127,7 @@ namespace MdeNextApp.Tests
             Assert.Equal(2, colli.Collies.Count);
             colli.SubmitCommand.Execute(null);
 
-            var lt = (LadungstraegerListViewModel)(await Wait<ErfassungLadungstraegerPage>()).BindingContext;
+            var lt = (LadungstraegerListViewModel)(await app.WaitFor<ErfassungLadungstraegerPage>()).BindingContext;
             lt.UserInput = "EUR";
             lt.SubmitUserInputCommand.Execute(null);
             for (var i = 0; i < 50 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is UserInputPopUpPage); i++) await Task.Delay(100);
@@ -162,11 +153,9 @@ namespace MdeNextApp.Tests
             var vm = await app.OpenCapture("SUBPM");
             await app.ScanBin(vm, "SUB-01");
             // the articles on the bin: SUB-PB
-            var articles = (await Wait<ListViewPage>()).FindByName<ListView>("ViewList");
-            await Task.Delay(300);
-            articles.SelectedItem = ((System.Collections.IEnumerable)articles.ItemsSource).Cast<ArtikelBestandItem>().Single(a => a.Artikelnummer == "SUB-PB");
+            await app.Pick<ArtikelBestandItem>(a => a.Artikelnummer == "SUB-PB");
             // its two pallets there: both taken
-            var multi = (PalettenMultiSelectViewModel)(await Wait<PalettenMultiSelectPage>()).BindingContext;
+            var multi = (PalettenMultiSelectViewModel)(await app.WaitFor<PalettenMultiSelectPage>()).BindingContext;
             foreach (var row in multi.PalettenShowList.ToList())
             {
                 multi.SelectedObject = row;

@@ -16,8 +16,7 @@ namespace MdeNextApp.Tests
         {
             var types = await app.WaitFor<BelegartPage>();
             var choose = ((MainFlyoutPage)app.App.MainPage).ChangeArbeitsplatz_ClickedAsync();
-            var list = (await app.WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
-            list.SelectedItem = ((IEnumerable)list.ItemsSource).Cast<MdeArbeitsplatzItem>().Single(a => a.Arbeitsplatz == arbeitsplatz);
+            await app.Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == arbeitsplatz);
             await choose;
             await types.Navigation.PopAsync();
             await Reopened(types);

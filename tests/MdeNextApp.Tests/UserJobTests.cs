@@ -21,7 +21,7 @@ namespace MdeNextApp.Tests
         async Task<LoginPageViewModel> Logout()
         {
             Flyout.MenuPage.Login.SendClicked();
-            var vm = (LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext;
+            var vm = (LoginPageViewModel)(await app.WaitFor<LoginPage>()).BindingContext;
             await Task.Delay(500);   // the page fills in the last user and workstation
             return vm;
         }
@@ -32,24 +32,7 @@ namespace MdeNextApp.Tests
             vm.Password = password;
             vm.Arbeitsplatz = "AP1";
             await vm.LoginCommand.ExecuteAsync();
-            await WaitFor<BelegartPage>();
-        }
-
-        // The messages the app showed: toasts and open popups.
-        static string Shown => string.Join("|", Xamarin.CommunityToolkit.Extensions.VisualElementExtension.Messages.Select(m => m.Text)
-            .Concat(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.OfType<DialogBasePopUpPage>().Select(p => p.Message)));
-
-        async Task<T> WaitFor<T>() where T : Page
-        {
-            try { return await app.WaitFor<T>(); }
-            catch (System.TimeoutException e) { throw new System.TimeoutException(e.Message + ": " + Shown); }
-        }
-
-        // Picks an entry of the list page the app opened (as a tap on it).
-        async Task Pick<T>(System.Func<T, bool> which)
-        {
-            var list = (await WaitFor<ListViewPage>()).FindByName<ListView>("ViewList");
-            list.SelectedItem = ((IEnumerable)list.ItemsSource).Cast<T>().First(which);
+            await app.WaitFor<BelegartPage>();
         }
 
         // Switches the second tile group on the server and brings it to the device (menu "sync").
@@ -79,7 +62,7 @@ namespace MdeNextApp.Tests
             try
             {
                 Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("04A1B2C3", "CARD-USR1")));
-                var tiles = await WaitFor<BelegartenAnzeigeGruppePage>();
+                var tiles = await app.WaitFor<BelegartenAnzeigeGruppePage>();
                 for (var i = 0; i < 50 && messages.Count == before; i++) await Task.Delay(100);   // the login's sync, then the restore
                 await Task.Delay(300);
                 Assert.DoesNotContain(messages.Skip(before), m => m.BackgroundColor == (Color)Application.Current.Resources["Error"]);
@@ -90,7 +73,7 @@ namespace MdeNextApp.Tests
                 var buttons = tiles.FindByName<Grid>("AnzeigeGruppeGrid").Children.OfType<BelegBereichButton>().ToList();
                 Assert.Equal(2, buttons.Count);
                 buttons.Single(b => b.TitleText == "Versand").TappedCommand.Execute(null);
-                var types = await WaitFor<BelegartPage>();
+                var types = await app.WaitFor<BelegartPage>();
                 Assert.Equal(new[] { "USR" }, ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Select(i => i.Belegart.Kennzeichen));
             }
             finally
@@ -115,7 +98,7 @@ namespace MdeNextApp.Tests
 
                 login.Password = "pw-usr4";
                 await login.LoginCommand.ExecuteAsync();
-                await WaitFor<BelegartPage>();
+                await app.WaitFor<BelegartPage>();
                 Assert.Equal("usr4", SettingsService.MdeUser.UserName);
             }
             finally { await Login(await Logout()); }
@@ -126,13 +109,13 @@ namespace MdeNextApp.Tests
         {
             await Logout();
             HeadlessPlatform.NfcReader.PresentTag(new TagInfo("04A1B2C3", "CARD-USR1"));
-            await WaitFor<BelegartPage>();
+            await app.WaitFor<BelegartPage>();
             Assert.Equal(1, SettingsService.MdeUser.LogOffMinutes);   // the timer the login started
 
             await app.App.UserActivityService.TimeoutAction();   // the idle timer runs out
-            var login = (LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext;
+            var login = (LoginPageViewModel)(await app.WaitFor<LoginPage>()).BindingContext;
             Assert.Null(SettingsService.MdeUser);
-            Assert.Contains(Xamarin.CommunityToolkit.Helpers.LocalizationResourceManager.Current["AutoLogOffForce"], Shown);
+            Assert.Contains(Xamarin.CommunityToolkit.Helpers.LocalizationResourceManager.Current["AutoLogOffForce"], AppFixture.Shown);
             await Task.Delay(500);
             await Login(login);
         }
@@ -159,7 +142,7 @@ namespace MdeNextApp.Tests
         public async Task WorkstationIsSwitchedFromTheMenu()
         {
             var switching = Flyout.ChangeArbeitsplatz_ClickedAsync();
-            await Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == "USR-AP2");
+            await app.Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == "USR-AP2");
             await switching;
             try
             {
@@ -169,7 +152,7 @@ namespace MdeNextApp.Tests
             finally
             {
                 switching = Flyout.ChangeArbeitsplatz_ClickedAsync();
-                await Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == "AP1");
+                await app.Pick<MdeArbeitsplatzItem>(a => a.Arbeitsplatz == "AP1");
                 await switching;
             }
             Assert.Equal("AP1", SettingsService.MdeUser.Arbeitsplatz);
@@ -183,11 +166,11 @@ namespace MdeNextApp.Tests
             {
                 login.UserName = "usr2";
                 await login.ChangePasswordCommand.ExecuteAsync();
-                await WaitFor<ChangePasswordPage>();
+                await app.WaitFor<ChangePasswordPage>();
                 login.Password = "alt-usr2";
                 login.NewPassword = login.ConfirmNewPassword = "neu-usr2";
                 await login.SubmitNewPasswordCommand.ExecuteAsync();
-                await WaitFor<LoginPage>();
+                await app.WaitFor<LoginPage>();
                 using (var server = app.Server())
                     Assert.Equal("neu-usr2", server.QuerySingle<string>("select Password from abaMdeUser where UserName = 'usr2'"));
 
@@ -203,7 +186,7 @@ namespace MdeNextApp.Tests
             var login = await Logout();
             login.UserName = "usr4";
             await login.ChangePasswordCommand.ExecuteAsync();
-            await WaitFor<ChangePasswordPage>();
+            await app.WaitFor<ChangePasswordPage>();
             login.Password = "pw-usr4";
             login.NewPassword = "neu-1";
             login.ConfirmNewPassword = "neu-2";
@@ -218,7 +201,7 @@ namespace MdeNextApp.Tests
         [Fact]
         public async Task FavouriteIsAddedShownAndRemoved()
         {
-            var types = await WaitFor<BelegartPage>();
+            var types = await app.WaitFor<BelegartPage>();
             var list = types.FindByName<ListView>("ListBelegart");
             var um = ((IEnumerable)list.ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == "UM");
             async Task<FavoritViewModel> OpenFavourite()
@@ -226,26 +209,26 @@ namespace MdeNextApp.Tests
                 var cell = (ViewCell)list.ItemTemplate.CreateContent();
                 cell.BindingContext = um;
                 ((IMenuItemController)cell.ContextActions[0]).Activate();   // the row's context menu entry
-                return (FavoritViewModel)(await WaitFor<FavoritPage>()).BindingContext;
+                return (FavoritViewModel)(await app.WaitFor<FavoritPage>()).BindingContext;
             }
             string Saved() { using var server = app.Server(); return server.QuerySingleOrDefault<string>("select Matchcode from abaMdeBelegartenUserFavoriten where UserName = 'mde1' and Kennzeichen = 'UM'"); }
 
             var fav = await OpenFavourite();
             fav.Favorit.Matchcode = "Mein UM";
             fav.SaveCommand.Execute(null);
-            await WaitFor<BelegartPage>();
+            await app.WaitFor<BelegartPage>();
             await Task.Delay(300);
             Assert.Equal("Mein UM", Saved());
 
             await Flyout.Favourites_ClickedAsync();
-            var favourites = await WaitFor<BelegartPage>();
+            var favourites = await app.WaitFor<BelegartPage>();
             Assert.NotSame(types, favourites);
             Assert.Equal(new[] { "UM" }, ((IEnumerable)favourites.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Select(i => i.Belegart.Kennzeichen));
             await favourites.Navigation.PopAsync();
 
             fav = await OpenFavourite();
             fav.DeleteCommand.Execute(null);
-            await WaitFor<BelegartPage>();
+            await app.WaitFor<BelegartPage>();
             await Task.Delay(300);
             Assert.Null(Saved());
         }
@@ -259,14 +242,14 @@ namespace MdeNextApp.Tests
             {
                 var tap = (TapGestureRecognizer)Flyout.MenuPage.UserSettings.GestureRecognizers[0];
                 tap.SendTapped(Flyout.MenuPage.UserSettings);
-                var vm = (UserSettingsPageViewModel)(await WaitFor<UserSettingsPage>()).BindingContext;
+                var vm = (UserSettingsPageViewModel)(await app.WaitFor<UserSettingsPage>()).BindingContext;
                 var choose = vm.GetLanguageCommand.ExecuteAsync();
-                await Pick<Language>(l => l.Code == "en");
+                await app.Pick<Language>(l => l.Code == "en");
                 await choose;
                 await Task.Delay(200);
                 Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("0A0B0C", "CARD-USR3")));
                 vm.SaveCommand.Execute(null);
-                await WaitFor<BelegartPage>();
+                await app.WaitFor<BelegartPage>();
                 await Task.Delay(300);
 
                 using var server = app.Server();
@@ -279,7 +262,7 @@ namespace MdeNextApp.Tests
         async Task<SettingsPageViewModel> OpenSettings()
         {
             Flyout.MenuPage.Settings.SendClicked();
-            return (SettingsPageViewModel)(await WaitFor<SettingsPage>()).BindingContext;
+            return (SettingsPageViewModel)(await app.WaitFor<SettingsPage>()).BindingContext;
         }
 
         // Taps the lock symbol of the settings page; with a password page opening, returns its view model.
@@ -287,7 +270,7 @@ namespace MdeNextApp.Tests
         {
             var tap = settings.UnlockSettingsCommand.ExecuteAsync();
             if (tap.IsCompleted) return (tap, null);
-            return (tap, (SettingsPasswordViewModel)(await WaitFor<SettingsPasswordPage>()).BindingContext);
+            return (tap, (SettingsPasswordViewModel)(await app.WaitFor<SettingsPasswordPage>()).BindingContext);
         }
 
         [Fact]
@@ -340,7 +323,7 @@ namespace MdeNextApp.Tests
 
             await settings.SyncDatabaseCommand.ExecuteAsync();
             Assert.True(File.Exists(app.LocalDatabase));
-            await Login((LoginPageViewModel)(await WaitFor<LoginPage>()).BindingContext);
+            await Login((LoginPageViewModel)(await app.WaitFor<LoginPage>()).BindingContext);
         }
 
         [Fact]
@@ -382,11 +365,11 @@ namespace MdeNextApp.Tests
             var nav = app.Top.Navigation;
             var validator = belnetor.Mde.Next.Validators.ValidationProcessor.BuildValidator(new belnetor.Mde.Next.Builders.MdeBelegBuilderBase(nav, new MdeBelegartenItem { Kennzeichen = "T" }), nav);
             var request = new belnetor.Mde.Next.Services.MitarbeiterService(nav).RequestMitarbeiter(validator, false);
-            await WaitFor<MitarbeiterLoginPage>();
+            await app.WaitFor<MitarbeiterLoginPage>();
             Assert.True(HeadlessPlatform.NfcReader.PresentTag(new TagInfo("E0040150", "K-4711")));
             Assert.Same(request, await Task.WhenAny(request, Task.Delay(10000)));
             Assert.Equal(("4711", "MUSTER"), (request.Result.Nummer, request.Result.Matchcode));
-            await WaitFor<BelegartPage>();
+            await app.WaitFor<BelegartPage>();
         }
     }
 }
