@@ -548,7 +548,7 @@ Public Class ArtikelHelperOL
                 ' The source slot is used both as the position's slot and as the posting's source.
                 newLagerbuchung = BasicFunctions.CreateLagerPlatzBuchung(_man, art.Artikelnummer, _
                                             art.AuspraegungId, art.ToLagerPositionWithArtikelnummer((mengeBasis * se.Menge), herkunftlagerplatz), _
-                                               lagerbewegungsart, , herkunftlagerplatz, zielLagerPlatzId)
+                                               lagerbewegungsart, Nothing, herkunftlagerplatz, zielLagerPlatzId)
 
                 newLagerbuchung.Memo = memo
 

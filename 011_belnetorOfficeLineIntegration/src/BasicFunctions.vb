@@ -173,7 +173,7 @@ Public Class BasicFunctions
         Buchung.AuspraegungsHandle = auspraegungId
         Dim artikel As New ArtikelHelperOL(man, artikelnummer, auspraegungId, Nothing)
         Buchung.MengeBasis = lagerpos.MengeBasis
-        Buchung.MengeLager = artikel.GetMenge(lagerpos.MengeBasis)
+        Buchung.MengeLager = artikel.GetMenge(lagerpos.MengeBasis, ArtikelMengenart.LagerMengeneinheit)
 
 
         ' Einstandspreis is the total cost: the last purchase cost per base unit times the
@@ -563,7 +563,7 @@ Public Class BasicFunctions
     ''' Prompts are answered by message number without asking the user. Numbers not listed leave
     ''' e.Result unchanged.
     ''' </summary>
-    Public Shared Sub Message_MessageBox(sender As Object, e As MessageBoxEventArgs)
+    Public Shared Sub Message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         Select Case (e.MessageNumber)
             Case 42700 '' The parent record did not contain all required key fields generating dependent key(s)
                 ''Wichtig, um automatisiert Baugruppenkopfpos. anzulegen

@@ -12,7 +12,7 @@ Public Class LagerHelper
   ''' Gives fixed replies to these message numbers so that saving runs without a prompt. Any other
   ''' number is left unanswered here.
   ''' </summary>
-  Public Shared Sub LagerbuchungDefaultReply_MessageBox(ByVal sender As Object, ByVal e As MessageBoxEventArgs)
+  Public Shared Sub LagerbuchungDefaultReply_MessageBox(ByVal sender As Object, ByVal e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
     Select Case e.MessageNumber
       Case 42700
         e.Result = CShort(MsgBoxResult.Yes)

@@ -2,6 +2,7 @@ Imports System
 Imports System.Linq
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 
+Namespace Extensions
 Friend Module SeriennummernEintragCollection
 
 	'Gibt die Schnittmenge von Zwei LagerPositionen als neues LagerPositionsObjekt besczogen auf die Menge basis zurück
@@ -50,3 +51,4 @@ Friend Module SeriennummernEintragCollection
 		Next
 	End Sub
 End Module
+End Namespace

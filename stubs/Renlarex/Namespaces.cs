@@ -50,17 +50,13 @@ namespace Renlarex.Core.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.SystemUtilities { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.COMInteropHelper { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.DateTimeHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Expression { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.Info { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Log { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.LogHelper { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.SqlStrings { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StrComparison { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.StringHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.XmlHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Transform { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.UI { internal static class NamespaceMarker { } }
@@ -70,7 +66,6 @@ namespace Renlarex.Data { internal static class NamespaceMarker { } }
 namespace Renlarex.EH.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.Framework.Data { internal static class NamespaceMarker { } }
 namespace Renlarex.Licensing.OfficeLine { internal static class NamespaceMarker { } }
-namespace Renlarex.Licensing.OfficeLine.LicenseService { internal static class NamespaceMarker { } }
 namespace Renlarex.Localization.Resource { internal static class NamespaceMarker { } }
 namespace Renlarex.MultiUser.OfficeLine { internal static class NamespaceMarker { } }
 namespace Renlarex.Office.Data.DataContracts { internal static class NamespaceMarker { } }
@@ -210,7 +205,6 @@ namespace Renlarex.OfficeLine.Security.Engine { internal static class NamespaceM
 namespace Renlarex.OfficeLine.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.ApplicationFunction { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.ApplicationLibrary { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Shared.ArtikelMengen { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.Base { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.ClientActions { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.Common { internal static class NamespaceMarker { } }
@@ -297,7 +291,6 @@ namespace Renlarex.OfficeLine.Wawi.Inventur { internal static class NamespaceMar
 namespace Renlarex.OfficeLine.Wawi.Lager { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerBasic { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine.Buchungen { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine.Entities { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine.Enums { internal static class NamespaceMarker { } }

@@ -33,9 +33,9 @@ Namespace Extensions
         End Sub
 
         <Extension()>
-        Public Sub AddMenge(ByVal aBelPos As BelegPosition, ByVal lagerPos As LagerPosition)
+        Public Sub AddMenge(ByVal aBelPos As BelegPosition, ByVal lagerPos As Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition)
 
-            If aBelPos.Stuecklistentyp = Tools.Stuecklistentyp.Handel Then
+            If aBelPos.Stuecklistentyp = Renlarex.OfficeLine.Wawi.Tools.Stuecklistentyp.Handel Then
                 Throw New System.ArgumentException("Stuecklistentyp = Tools.Stuecklistentyp.Handel not Supported")
             End If
 
@@ -54,9 +54,9 @@ Namespace Extensions
         ''' Menge is not touched here.
         ''' </summary>
         <Extension()>
-        Public Sub AddMenge(ByVal aStck As BelegStueckliste, ByVal lagerPos As LagerPosition)
+        Public Sub AddMenge(ByVal aStck As BelegStueckliste, ByVal lagerPos As Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition)
 
-            If aStck.Stuecklistentyp = Tools.Stuecklistentyp.Handel Then
+            If aStck.Stuecklistentyp = Renlarex.OfficeLine.Wawi.Tools.Stuecklistentyp.Handel Then
                 Throw New System.ArgumentException("Stuecklistentyp = Tools.Stuecklistentyp.Handel not Supported")
             End If
 

@@ -57,7 +57,7 @@ Namespace Extensions
 
             If aStuecklliste.Count = 0 Then Return 0
 
-            For Each Stueckliste As BelegStueckliste In aStuecklliste.Where(Function(x) x.Stuecklistentyp = Tools.Stuecklistentyp.Handel)
+            For Each Stueckliste As BelegStueckliste In aStuecklliste.Where(Function(x) x.Stuecklistentyp = Renlarex.OfficeLine.Wawi.Tools.Stuecklistentyp.Handel)
                 Stueckliste.MengeBasis = Stueckliste.Stuecklisten.CalculateNodes
                 validate(Stueckliste.Stuecklisten)
             Next
@@ -72,9 +72,9 @@ Namespace Extensions
         ''' position is merged and only MengeBasis is increased.
         ''' </summary>
         <Extension()>
-        Public Sub AddMenge(ByVal aStck As BelegStueckliste, ByVal lagerPos As LagerPosition)
+        Public Sub AddMenge(ByVal aStck As BelegStueckliste, ByVal lagerPos As Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition)
 
-            If aStck.Stuecklistentyp = Tools.Stuecklistentyp.Handel Then
+            If aStck.Stuecklistentyp = Renlarex.OfficeLine.Wawi.Tools.Stuecklistentyp.Handel Then
                 Throw New System.ArgumentException("Stuecklistentyp = Tools.Stuecklistentyp.Handel not Supported")
             End If
 

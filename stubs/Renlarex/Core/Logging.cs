@@ -24,6 +24,8 @@ namespace Renlarex.Core.Logging
         public static string LogFile => Environment.GetEnvironmentVariable("RENLAREX_LOG") ?? Path.Combine(Environment.CurrentDirectory, "renlarex.log");
 
         public static ILogger GetLogger(string group, string name) => new HostLogger(group, name);
+        /// <summary>The logger of the calling add-in (group "belnetor", name the calling assembly).</summary>
+        public static ILogger GetLogger() => new HostLogger("belnetor", System.Reflection.Assembly.GetCallingAssembly().GetName().Name);
 
         internal static void Write(string level, string group, string name, string message)
         {

@@ -12,7 +12,9 @@ namespace Renlarex.Core.MultiUser
         Exclusive = 1,
         Shared = 2,
         Wait = 3,
-        NoWait = 4
+        NoWait = 4,
+        Write = Exclusive,
+        LockWait = Wait
     }
 
     public class Semaphore : IDisposable
@@ -46,7 +48,7 @@ namespace Renlarex.Core.MultiUser
         }
     }
 
-    public class MultiUserServiceMain
+    public class MultiUserServiceMain : ISemaphoreService
     {
         private static readonly object Lock = new object();
         private static readonly Dictionary<string, List<Semaphore>> Held = new Dictionary<string, List<Semaphore>>(StringComparer.OrdinalIgnoreCase);

@@ -1,4 +1,4 @@
-// Stand-in for the Renlarex host: application engine, session, company (Mandant), user, progress messages,
+// Stand-in for the Renlarex host: application engine, session, company (Mandant), user,
 // company properties and user-defined fields (Renlarex.OfficeLine.Engine). A session's database is a SQLite
 // file (see HostDatabase); opening a company fires the GARRITIX event vl_AfterOpenMandant.
 using System;
@@ -119,6 +119,7 @@ namespace Renlarex.OfficeLine.Engine
         public ParameterBag ParameterBag { get; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
+        public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
     }
 
     public class Benutzer
@@ -135,46 +136,6 @@ namespace Renlarex.OfficeLine.Engine
         public string Name { get; }
         public object GetPreference(string key, object defaultValue = null) => _preferences.TryGetValue(key, out var v) ? v : defaultValue;
         public void SetPreference(string key, object value) => _preferences[key] = value;
-    }
-
-    /// <summary>Progress and status messages of a running job: the stand-in writes them to the console.</summary>
-    public class Message
-    {
-        public static readonly List<string> Log = new List<string>();
-        public int MeterValue { get; private set; }
-        public string MeterText { get; private set; }
-        public string Status { get; private set; }
-
-        private static void Write(string line)
-        {
-            lock (Log) Log.Add(line);
-            Console.WriteLine(line);
-        }
-
-        public void DoMeterInit(string text) => DoMeterInit(text, 0);
-        public void DoMeterInit(string text, int max)
-        {
-            MeterText = text;
-            MeterValue = 0;
-            Write("[meter] " + text);
-        }
-        public void DoMeterUpdate() => DoMeterUpdate(null);
-        public void DoMeterUpdate(string text)
-        {
-            MeterValue++;
-            Write("[meter " + MeterValue + "] " + (text ?? MeterText));
-        }
-        public void DoMeterRemove()
-        {
-            Write("[meter done] " + MeterText);
-            MeterText = null;
-        }
-        public void DoStatusSet(string text)
-        {
-            Status = text;
-            Write("[status] " + text);
-        }
-        public void DoStatusReset() => Status = null;
     }
 
     public class GarritixContextEngine : IGarritixContext
@@ -217,6 +178,8 @@ namespace Renlarex.OfficeLine.Engine
         public int Size { get; }
         public bool Readonly { get; }
         public object FieldType { get; }
+        /// <summary>The field's type as the host enum (FieldType holds it, or its number).</summary>
+        public UserDefinedFieldType Typ => FieldType is UserDefinedFieldType t ? t : (UserDefinedFieldType)Convert.ToInt32(FieldType ?? 0, CultureInfo.InvariantCulture);
         public bool Nullable { get; }
         public string DefaultValue { get; }
         public object Value { get; set; }

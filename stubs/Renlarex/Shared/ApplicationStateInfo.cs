@@ -48,6 +48,8 @@ namespace Renlarex.OfficeLine.Shared
         public int NumberOfErrors => _items.Count(i => i.Severity == ApplicationStateSeverity.Error);
         public int NumberOfWarnings => _items.Count(i => i.Severity == ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem this[int index] => _items[index];
+        public IEnumerable<ApplicationStateInfoItem> Errors => _items.Where(i => i.Severity == ApplicationStateSeverity.Error).ToList();
+        public IEnumerable<ApplicationStateInfoItem> Warnings => _items.Where(i => i.Severity == ApplicationStateSeverity.Warning).ToList();
 
         public void Add(ApplicationStateInfoItem item)
         {

@@ -1,0 +1,20 @@
+// Stand-in for the Renlarex host type Renlarex.Core.Tools.StringHelper: message texts with placeholders.
+using System;
+
+namespace Renlarex.Core.Tools
+{
+    public static class StringHelper
+    {
+        /// <summary>Puts the arguments in for the placeholders {0}, {1}, … and %1, %2, … of the text.</summary>
+        public static string ReplaceString(string text, params object[] args)
+        {
+            if (text == null) return string.Empty;
+            for (int i = args.Length - 1; i >= 0; i--)
+            {
+                var a = Convert.ToString(args[i]);
+                text = text.Replace("{" + i + "}", a).Replace("%" + (i + 1), a);
+            }
+            return text;
+        }
+    }
+}

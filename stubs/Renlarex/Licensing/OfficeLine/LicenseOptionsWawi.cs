@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host enum Renlarex.Licensing.OfficeLine.LicenseOptionsWawi: the ERP's own licensed modules.
+namespace Renlarex.Licensing.OfficeLine
+{
+    public enum LicenseOptionsWawi
+    {
+        Pps = 1024,
+        LimitiertVariantesEin = 2048
+    }
+}

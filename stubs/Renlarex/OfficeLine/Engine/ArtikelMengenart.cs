@@ -1,0 +1,18 @@
+// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Engine.ArtikelMengenart: the quantity unit of an article
+// a quantity is given in. The host knows each unit under several names; they share a value.
+namespace Renlarex.OfficeLine.Engine
+{
+    public enum ArtikelMengenart
+    {
+        Basismengeneinheit = 0,
+        Basis = Basismengeneinheit,
+        LagerMengeneinheit = 1,
+        Lager = LagerMengeneinheit,
+        LagerMengenart = LagerMengeneinheit,
+        Bestand = LagerMengeneinheit,
+        VerpackungsMengeneinheit = 2,
+        VK = VerpackungsMengeneinheit,
+        VerpackungsMengeneinheitVK = 3,
+        VPVK = VerpackungsMengeneinheitVK
+    }
+}

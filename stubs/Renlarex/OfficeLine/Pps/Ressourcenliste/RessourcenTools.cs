@@ -1,0 +1,7 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Pps.Ressourcenliste.RessourcenTools.
+namespace Renlarex.OfficeLine.Pps.Ressourcenliste
+{
+    public class RessourcenTools
+    {
+    }
+}

@@ -1,0 +1,21 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Shared.ArtikelMengen: conversion between an article's
+// quantity units.
+using System;
+
+namespace Renlarex.OfficeLine.Shared
+{
+    public static class ArtikelMengen
+    {
+        /// <summary>
+        /// toBasis True: menge (in the unit) × faktor = base quantity; False: base quantity ÷ faktor = menge in the unit.
+        /// The result is rounded (away from zero) to nachkommastellen decimals; rundungsart is the host's rounding mode
+        /// (0 = commercial).
+        /// </summary>
+        public static decimal Transform(decimal menge, decimal faktor, bool toBasis, short nachkommastellen, short rundungsart)
+        {
+            if (faktor == 0) faktor = 1;
+            var value = toBasis ? menge * faktor : menge / faktor;
+            return Math.Round(value, Math.Max((short)0, Math.Min(nachkommastellen, (short)28)), MidpointRounding.AwayFromZero);
+        }
+    }
+}

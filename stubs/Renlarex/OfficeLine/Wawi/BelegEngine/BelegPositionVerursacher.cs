@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegPositionVerursacher: a demand that a
+// document position covers, with its base quantity.
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public class BelegPositionVerursacher
+    {
+        public decimal MengeBasis { get; set; }
+    }
+}

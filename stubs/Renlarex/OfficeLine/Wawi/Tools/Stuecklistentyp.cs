@@ -1,0 +1,12 @@
+// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Wawi.Tools.Stuecklistentyp: the bill-of-materials kind of an
+// article (ELBELORArtikel.Stuecklistentyp).
+namespace Renlarex.OfficeLine.Wawi.Tools
+{
+    public enum Stuecklistentyp
+    {
+        Keine = 0,
+        Handelstückliste = 1,
+        Handel = Handelstückliste,
+        Makrostückliste = 2
+    }
+}
