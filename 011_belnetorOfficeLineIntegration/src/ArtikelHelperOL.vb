@@ -566,7 +566,7 @@ Public Class ArtikelHelperOL
         Dim lpos As New LagerPositionWithArtikel()
         lpos.PlatzHandle = lagerPlatzId
         lpos.MengeBasis = mengeBasis
-        lpos.Menge = ArtikelMengen.Transform(mengeBasis, Me.UmrechnungsfaktorLME, True, Me.DezimalstellenLager, 0)
+        lpos.Menge = ArtikelMengen.Transform(mengeBasis, Me.UmrechnungsfaktorLME, False, Me.DezimalstellenLager, 0)
         lpos.ChargenCollection = New ChargenEintragCollection
         lpos.SeriennummernEintraege = New SeriennummernEintragCollection
         lpos.Artikelnummer = Me.Artikelnummer

@@ -1051,3 +1051,55 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 011 belnetorOfficeLineIntegration: stock movement types, stock bookings and their jobs, batch stock per stock row,
+-- bills of resources of production.
+CREATE TABLE ELBELORLagerbewegungsarten (
+    Bewegungsart varchar(255) NOT NULL,
+    Mandant smallint NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    Wirkung smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Bewegungsart)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungen (
+    Mandant smallint NOT NULL,
+    BuchungsID int NOT NULL,
+    JobID int NULL,
+    Jahr smallint NULL,
+    Bewegungsart varchar(255) NULL,
+    Bewegungsdatum datetime NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    PlatzIDQuelle int NULL,
+    PlatzIDZiel int NULL,
+    Charge varchar(255) NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeLager decimal(21,8) NULL,
+    Einstandspreis decimal(19,6) NULL,
+    Referenz varchar(255) NULL,
+    PRIMARY KEY (Mandant, BuchungsID)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungenJobs (
+    Mandant smallint NOT NULL,
+    Job int NOT NULL,
+    Jahr smallint NULL,
+    Erfassungsdatum datetime NULL,
+    Benutzer varchar(255) NULL,
+    Standardtext varchar(255) NULL,
+    Memo varchar(max) NULL,
+    PRIMARY KEY (Mandant, Job)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbestaendeChargen (
+    Mandant smallint NOT NULL,
+    BestandsID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Menge decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, BestandsID, Charge)
+)
+GO
+-- 011: the user's e-mail address (sender of BasicFunctions.SendMail when none is given).
+ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
+GO

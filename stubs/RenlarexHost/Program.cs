@@ -173,23 +173,80 @@ namespace RenlarexHost
             return 0;
         }
 
+        /// <summary>Results of the invokes of this run: $1, $2, … in later arguments.</summary>
+        private static readonly List<object> Results = new List<object>();
+
         /// <summary>Calls a public static method: Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order.</summary>
-        private static int Invoke(Mandant man, List<string> args)
+        /// open company's; the others take the command-line arguments in order. Several invokes run in one company when
+        /// separated by "--then"; an argument $n is the result of the n-th, [$1,$2] a list of results. The target may also be
+        /// Namespace.Type.new (a constructor, host parameters filled the same way), $n.Member (an instance method or property
+        /// of a result) or $n.Member=value (set a property or field). ByRef parameters are shown after the call.</summary>
+        private static int Invoke(Mandant man, List<string> allArgs)
         {
-            int dot = args[0].LastIndexOf('.');
-            var typeName = args[0].Substring(0, dot);
-            var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
-                       ?? throw new ArgumentException("no type " + typeName);
+            int rc = 0;
+            var part = new List<string>();
+            foreach (var a in allArgs.Concat(new[] { "--then" }))
+            {
+                if (a != "--then") { part.Add(a); continue; }
+                if (part.Count > 0) rc = InvokeOne(man, part);
+                part = new List<string>();
+            }
+            return rc;
+        }
+
+        private static int InvokeOne(Mandant man, List<string> args)
+        {
+            var target = args[0];
             var values = args.Skip(1).ToList();
             var errors = new ApplicationStateInfo();
-            var prop = type.GetProperty(args[0].Substring(dot + 1), BindingFlags.Public | BindingFlags.Static);
-            if (prop != null && values.Count == 0)
+            object instance = null;
+            Type type;
+            string member;
+            if (target.StartsWith("$", StringComparison.Ordinal))
             {
-                Console.WriteLine(args[0] + " = " + Show(prop.GetValue(null)));
-                return 0;
+                int d = target.IndexOf('.');
+                instance = Result(target.Substring(0, d));
+                type = instance.GetType();
+                member = target.Substring(d + 1);
+                int eq = member.IndexOf('=');
+                if (eq > 0)
+                {
+                    var name = member.Substring(0, eq);
+                    var pi = type.GetProperty(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    var fi = pi == null ? type.GetField(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) : null;
+                    if (pi == null && fi == null) throw new ArgumentException(type.Name + " has no property " + name);
+                    var v = Convert(member.Substring(eq + 1), pi?.PropertyType ?? fi.FieldType);
+                    if (pi != null) pi.SetValue(instance, v); else fi.SetValue(instance, v);
+                    Console.WriteLine(target);
+                    return 0;
+                }
             }
-            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static).Where(m => m.Name == args[0].Substring(dot + 1)))
+            else
+            {
+                int dot = target.LastIndexOf('.');
+                var typeName = target.Substring(0, dot);
+                type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
+                       ?? throw new ArgumentException("no type " + typeName);
+                member = target.Substring(dot + 1);
+            }
+            var flags = BindingFlags.Public | (instance == null ? BindingFlags.Static : BindingFlags.Instance) | BindingFlags.IgnoreCase;
+            if (values.Count == 0)
+            {
+                var prop = type.GetProperty(member, flags);
+                var field = prop == null ? type.GetField(member, flags) : null;
+                if (prop != null && prop.GetIndexParameters().Length == 0 || field != null)
+                {
+                    var v = prop != null ? prop.GetValue(instance) : field.GetValue(instance);
+                    Results.Add(v);
+                    Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(v));
+                    return 0;
+                }
+            }
+            var candidates = member == "new" && instance == null
+                ? type.GetConstructors().Cast<MethodBase>()
+                : type.GetMethods(flags).Where(m => string.Equals(m.Name, member, StringComparison.OrdinalIgnoreCase)).Cast<MethodBase>();
+            // of overloads with as many parameters, the one whose typed (non-string) parameters take the arguments comes first
+            foreach (var m in candidates.OrderBy(m => m.GetParameters().Length).ThenByDescending(m => Fits(m, values)))
             {
                 var ps = m.GetParameters();
                 bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
@@ -199,14 +256,31 @@ namespace RenlarexHost
                 int next = 0;
                 var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
-                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
-                var result = m.Invoke(null, call);
-                Console.WriteLine(args[0] + " = " + Show(result));
+                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : (p.IsOptional ? p.DefaultValue : null)).ToArray();
+                var result = m is ConstructorInfo c ? c.Invoke(call) : m.Invoke(instance, call);
+                Results.Add(result);
+                Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(result));
+                for (int i = 0; i < ps.Length; i++)
+                    if (ps[i].ParameterType.IsByRef && !IsHostParameter(ps[i].ParameterType.GetElementType())) Console.WriteLine("  " + ps[i].Name + " = " + Show(call[i]));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
-            throw new ArgumentException("no static method " + args[0] + " taking " + values.Count + " argument(s)");
+            throw new ArgumentException("no " + (instance == null ? "static " : "") + "method " + target + " taking " + values.Count + " argument(s)");
         }
+
+        private static int Fits(MethodBase m, List<string> values)
+        {
+            var own = m.GetParameters().Where(p => !IsHostParameter(p.ParameterType)).ToList();
+            int score = 0;
+            for (int i = 0; i < Math.Min(own.Count, values.Count); i++)
+            {
+                if (own[i].ParameterType == typeof(string)) continue;
+                try { Convert(values[i], own[i].ParameterType); score++; } catch (Exception) { score--; }
+            }
+            return score;
+        }
+
+        private static object Result(string reference) => Results[int.Parse(reference.Substring(1), CultureInfo.InvariantCulture) - 1];
 
         private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
                                                        || t == typeof(Benutzer) || t == typeof(GenericDevice);
@@ -224,6 +298,15 @@ namespace RenlarexHost
 
         private static object Convert(string s, Type t)
         {
+            if (t.IsByRef) t = t.GetElementType();
+            if (s.StartsWith("$", StringComparison.Ordinal) && s.Length > 1 && char.IsDigit(s[1])) return Result(s);
+            if (s.StartsWith("[", StringComparison.Ordinal) && s.EndsWith("]", StringComparison.Ordinal) && t != typeof(string))
+            {
+                // a list of results: [$1,$2]
+                var list = (IList)Activator.CreateInstance(t);
+                foreach (var r in s.Substring(1, s.Length - 2).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)) list.Add(Result(r.Trim()));
+                return list;
+            }
             if (t == typeof(string)) return s;
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);

@@ -355,7 +355,7 @@ namespace SqlServerStandIn
                         ReturnValue = m.Groups[1].Value.Trim().Length > 0 ? Scalar(m.Groups[1].Value) : null;
                         return true;
                     }
-                    else if (TSqlProcedures.TryParseExec(_connection, st.Sql, Evaluate, out var proc, out var values))
+                    else if (TSqlProcedures.TryParseExec(_connection, st.Sql, Evaluate, out var proc, out var values, out var outputs))
                     {
                         using (var cmd = ProcedureCommand(proc, values))
                         {
@@ -366,6 +366,10 @@ namespace SqlServerStandIn
                                     {
                                         if (r.FieldCount > 0) results.Add(BufferAny(r));
                                     } while (r.NextResult());
+                            // EXEC p …, @v OUTPUT: the batch variable takes the value the procedure left in its parameter
+                            foreach (var (parameter, variable) in outputs)
+                                foreach (SqliteParameter q in cmd._inner.Parameters)
+                                    if (string.Equals(q.ParameterName.TrimStart('@'), parameter, StringComparison.OrdinalIgnoreCase)) SetVariableValue(variable, q.Value is DBNull ? null : q.Value);
                         }
                     }
                     else if (st.IsQuery && results != null)

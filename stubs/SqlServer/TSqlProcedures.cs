@@ -1,6 +1,7 @@
 // Stand-in for Microsoft SQL Server: stored procedures. CREATE [OR ALTER] / ALTER PROCEDURE keeps the procedure
 // (parameters and T-SQL body) in the table __procedures of the file; a StoredProcedure command or an EXEC statement
-// runs the body with its parameters bound. OUTPUT parameters are not supported.
+// runs the body with its parameters bound; an OUTPUT parameter hands its last value back (to the command's parameter,
+// or in a batch to the variable passed as "@v OUTPUT").
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -181,7 +182,13 @@ namespace SqlServerStandIn
 
         /// <summary>The procedure of an EXEC statement and its arguments (@name = value or by position).</summary>
         public static bool TryParseExec(TSqlConnection conn, string sql, Func<string, object> evaluate, out TSqlProcedure proc, out Dictionary<string, object> values)
+            => TryParseExec(conn, sql, evaluate, out proc, out values, out _);
+
+        /// <summary>The same, with the arguments passed as "@variable OUTPUT": (parameter of the procedure, variable of the batch).</summary>
+        public static bool TryParseExec(TSqlConnection conn, string sql, Func<string, object> evaluate, out TSqlProcedure proc, out Dictionary<string, object> values,
+                                        out List<(string Parameter, string Variable)> outputs)
         {
+            outputs = new List<(string, string)>();
             proc = null;
             values = null;
             var m = Exec.Match(sql);
@@ -196,7 +203,9 @@ namespace SqlServerStandIn
                 var a = arg.Trim();
                 var named = Regex.Match(a, @"^@(\w+)\s*=\s*(.+)$", Opt);
                 string name = named.Success ? named.Groups[1].Value : proc.Parameters[position].Name;
-                var expr = Regex.Replace(named.Success ? named.Groups[2].Value : a, @"\s+(OUTPUT|OUT)\s*$", "", RegexOptions.IgnoreCase);
+                var raw = named.Success ? named.Groups[2].Value : a;
+                var expr = Regex.Replace(raw, @"\s+(OUTPUT|OUT)\s*$", "", RegexOptions.IgnoreCase);
+                if (expr.Length != raw.Length && expr.Trim().StartsWith("@")) outputs.Add((name, expr.Trim().Substring(1)));
                 values[name] = evaluate(expr);
                 position++;
             }

@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerJob: the stock job that groups the
-// bookings saved together (ELBELORLagerJobs). Its number is drawn when it is made; the row is written with its
+// bookings saved together (ELBELORLagerplatzbuchungenJobs). Its number is drawn when it is made; the row is written with its
 // first booking.
 using System;
 using Renlarex.OfficeLine.Engine;
@@ -16,7 +16,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             Belegdatum = belegdatum;
             Belegjahr = belegjahr;
             Erfassungsdatum = belegdatum;
-            JobHandle = man.MainDevice.GetTan("ELBELORLagerJobs", man.Id);
+            JobHandle = man.MainDevice.GetTan("ELBELORLagerplatzbuchungenJobs", man.Id);
         }
 
         public int JobHandle { get; private set; }
@@ -31,11 +31,11 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         {
             if (Saved) return;
             var conn = _man.MainDevice.GenericConnection;
-            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerJobs (Mandant, JobID, Erfassungsdatum, Belegjahr, Benutzer, Standardtext) VALUES (@Mandant, @JobID, @Erfassungsdatum, @Belegjahr, @Benutzer, @Standardtext)");
+            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungenJobs (Mandant, Job, Jahr, Erfassungsdatum, Benutzer, Standardtext) VALUES (@Mandant, @Job, @Jahr, @Erfassungsdatum, @Benutzer, @Standardtext)");
             cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
-            cmd.AppendInParameter("JobID", typeof(int), JobHandle);
+            cmd.AppendInParameter("Job", typeof(int), JobHandle);
             cmd.AppendInParameter("Erfassungsdatum", typeof(DateTime), Erfassungsdatum);
-            cmd.AppendInParameter("Belegjahr", typeof(short), Belegjahr);
+            cmd.AppendInParameter("Jahr", typeof(short), Belegjahr);
             cmd.AppendInParameter("Benutzer", typeof(string), Benutzer);
             cmd.AppendInParameter("Standardtext", typeof(string), Standardtext);
             cmd.ExecuteNonQuery();

@@ -2,7 +2,8 @@
 // article on storage bins. Save books it in the company database: an issue lowers the stock row of
 // (source bin, article, variant) in ELBELORLagerplatzbestaende, a receipt raises the one of the target bin, a transfer
 // does both; batches go to ELBELORLagerplatzbestaendeChargen, serial numbers to ELBELORLagerplatzbestaendeSerienNr,
-// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle.
+// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle (its job to
+// ELBELORLagerplatzbuchungenJobs).
 using System;
 using System.Globalization;
 using Renlarex.OfficeLine.Data;
@@ -87,25 +88,23 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 if (zugang) Book(ziel.PlatzHandle, 1);
                 lagerJob?.EnsureSaved();
                 BuchungsHandle = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
-                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, JobID, Bewegungsart, Artikelnummer, AuspraegungID, PlatzIDHerkunft, PlatzIDZiel, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
-                    + "VALUES (@Mandant, @BuchungsID, @JobID, @Bewegungsart, @Artikelnummer, @AuspraegungID, @PlatzIDHerkunft, @PlatzIDZiel, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
+                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, JobID, Jahr, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, PlatzIDQuelle, PlatzIDZiel, Charge, MengeBasis, MengeLager, Einstandspreis, Referenz) "
+                    + "VALUES (@Mandant, @BuchungsID, @JobID, @Jahr, @Bewegungsart, @Bewegungsdatum, @Artikelnummer, @AuspraegungID, @PlatzIDQuelle, @PlatzIDZiel, @Charge, @MengeBasis, @MengeLager, @Einstandspreis, @Referenz)");
                 cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
                 cmd.AppendInParameter("BuchungsID", typeof(int), BuchungsHandle);
                 cmd.AppendInParameter("JobID", typeof(int), lagerJob?.JobHandle ?? 0);
+                cmd.AppendInParameter("Jahr", typeof(short), MandantenJahr);
                 cmd.AppendInParameter("Bewegungsart", typeof(string), art.Bewegungsart);
+                cmd.AppendInParameter("Bewegungsdatum", typeof(DateTime), Bewegungsdatum);
                 cmd.AppendInParameter("Artikelnummer", typeof(string), Artikelnummer);
                 cmd.AppendInParameter("AuspraegungID", typeof(int), AuspraegungsHandle);
-                cmd.AppendInParameter("PlatzIDHerkunft", typeof(int), abgang ? herkunft.PlatzHandle : 0);
+                cmd.AppendInParameter("PlatzIDQuelle", typeof(int), abgang ? herkunft.PlatzHandle : 0);
                 cmd.AppendInParameter("PlatzIDZiel", typeof(int), zugang ? ziel.PlatzHandle : 0);
-                cmd.AppendInParameter("MengeLager", typeof(decimal), MengeLager);
+                cmd.AppendInParameter("Charge", typeof(string), ChargenPflichtigkeit && ChargenCollection != null && ChargenCollection.Count > 0 ? ChargenCollection[0].Charge : string.Empty);
                 cmd.AppendInParameter("MengeBasis", typeof(decimal), MengeBasis);
+                cmd.AppendInParameter("MengeLager", typeof(decimal), MengeLager);
                 cmd.AppendInParameter("Einstandspreis", typeof(decimal), Einstandspreis);
-                cmd.AppendInParameter("Einzelpreis", typeof(decimal), Einzelpreis);
                 cmd.AppendInParameter("Referenz", typeof(string), Referenz);
-                cmd.AppendInParameter("Memo", typeof(string), Memo);
-                cmd.AppendInParameter("Bewegungsdatum", typeof(DateTime), Bewegungsdatum);
-                cmd.AppendInParameter("Jahr", typeof(short), MandantenJahr);
-                cmd.AppendInParameter("Benutzer", typeof(string), _man.Benutzer.Name);
                 cmd.ExecuteNonQuery();
                 conn.CommitTransaction();
                 return true;
