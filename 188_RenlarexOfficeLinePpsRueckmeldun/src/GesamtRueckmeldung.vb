@@ -856,7 +856,7 @@ Public Class GesamtRueckmeldung
                         If reader.GetDBBoolean("IstPausenAbzug") Then
                             ' For rows flagged with break deduction, the PauseGet result is
                             ' multiplied by 60 before it is subtracted from the seconds.
-                            secs = secs - (PauseGet(_mandant, _
+                            secs = secs - (Tools.PauseGet(_mandant, _
                                     reader.GetString("Mitarbeiternummer"), _
                                     reader.GetString("Arbeitsplatznummer"), _
                                     reader.GetDateTime("DatumZeitStart"), _

@@ -39,7 +39,7 @@ Partial Public Class Rueckmeldung
         End If
         'rueckmeldung pausenAbzug punkt3
         If Pause = 0 And ((MitPausenAbzugArbeitsplatz Or lohnPausenAbzug) And MitPausenabzug) Then
-            Pause = PauseGet(_mandant, Mitarbeiternummer, Arbeitsplatznummer, DatumZeitStart, DatumZeitEnde, 2)
+            Pause = Tools.PauseGet(_mandant, Mitarbeiternummer, Arbeitsplatznummer, DatumZeitStart, DatumZeitEnde, 2)
         End If
         If MitPausenAbzugArbeitsplatz And MitPausenabzug Then
             ' Pause is in minutes: 8 h from start to end with a 30 min break gives 7.5 h.

@@ -466,7 +466,7 @@ Partial Public Class Rueckmeldung
                             "(@beleghandle, @rueckmeldungshandle, @batchhandle, " & _
                              "@verursachertyp, @verursacherhandle, @mandant, @referenzhandle, @mengebasis, @mengelager)"
 
-        For Each verursacher As Pelriro.Verursacher In Me.VerursacherCollection
+        For Each verursacher As Verursacher In Me.VerursacherCollection
 
             Dim command As IGenericCommand = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand(sqlString)
 
@@ -500,8 +500,8 @@ Partial Public Class Rueckmeldung
         'Verursacher jetzt kopieren 
         'wichtig ist dies, da wir nun die Mengen der letzten Verursacher anpassen!
         '(nach 10,10,20 wäre sonst z.B. nur 30 beim letzten Verursacher noch übrig und es gäbe eine fehlermeldung)
-        Dim sourceVerursacherCollection As Pelriro.VerursacherCollection = Me.VerursacherFACollection
-        Dim verursacherEigen As Pelriro.Verursacher
+        Dim sourceVerursacherCollection As VerursacherCollection = Me.VerursacherFACollection
+        Dim verursacherEigen As Verursacher
         If Not Me.IstVerursacherManuell AndAlso sourceVerursacherCollection.Count > 0 Then
 
             Dim mengeTotal As Decimal
@@ -517,7 +517,7 @@ Partial Public Class Rueckmeldung
             Me.VerursacherFACollection.Sort(New TerminInternComparer(False))
             Me.VerursacherCollection.Clear()
 
-            For Each verursacher As Pelriro.Verursacher In Me.VerursacherFACollection
+            For Each verursacher As Verursacher In Me.VerursacherFACollection
                 'Erst kopieren
                 verursacherEigen = New Verursacher
                 verursacherEigen.MemberwiseCopyFrom(verursacher)

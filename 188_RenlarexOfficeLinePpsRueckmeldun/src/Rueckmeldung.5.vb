@@ -293,8 +293,8 @@ Partial Public Class Rueckmeldung
             .AppendInParameter("istRuesten", GetType(Short), ConversionHelper.ToDBBoolean(Me.IstRuesten))
             .AppendInParameter("istEnde", GetType(Short), ConversionHelper.ToDBBoolean(Me.IstEnde))
 
-            AppendInParameterOrDbNull(command, "datumZeitStart", Me.DatumZeitStart)
-            AppendInParameterOrDbNull(command, "datumZeitEnde", Me.DatumZeitEnde)
+            Tools.AppendInParameterOrDbNull(command, "datumZeitStart", Me.DatumZeitStart)
+            Tools.AppendInParameterOrDbNull(command, "datumZeitEnde", Me.DatumZeitEnde)
 
             'Daten
             .AppendInParameter("menge", GetType(Decimal), Me.Menge)

@@ -388,7 +388,7 @@ Partial Public Class Rueckmeldung
     ''' Always returns True; the article's location comes back through the ByRef parameter and stays
     ''' 0 when no row is read.
     ''' </summary>
-    Private Function ArtikelDetailsReadIn(ByRef lagerplatzHandle As Integer) As Boolean
+    Private Function ArtikelDetailsReadIn(Optional ByRef lagerplatzHandle As Integer = 0) As Boolean
         Dim cmdText As String = "SELECT Chargenpflicht, Nachweispflicht, DezimalstellenLager," & _
                                 " Lagerfuehrung, PlatzID, Lagerplatzzuordnung, UmrechnungsfaktorLME," & _
                                 " DezimalstellenBasis, Entnahmeverfahren" & _

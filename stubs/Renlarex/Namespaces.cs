@@ -50,15 +50,12 @@ namespace Renlarex.Core.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.SystemUtilities { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.COMInteropHelper { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.DateTimeHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Expression { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.Info { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Log { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.LogHelper { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.SqlStrings { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StrComparison { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StringHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.XmlHelper { internal static class NamespaceMarker { } }
@@ -95,8 +92,6 @@ namespace Renlarex.OfficeLine.Configuration.Data { internal static class Namespa
 namespace Renlarex.OfficeLine.ControlCenter { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.ControlCenter.Host.MacroHost { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.ControlCenter.Shared { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Core.Common { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Core.Engine.Interface { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.DMS { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Data { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Data.Access { internal static class NamespaceMarker { } }
@@ -174,7 +169,6 @@ namespace Renlarex.OfficeLine.Erweiterungen.Chargen { internal static class Name
 namespace Renlarex.OfficeLine.Garritix { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Garritix.Csv.CsvDocuments { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Generated { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Globalization { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Interop { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Interop90 { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.MacroLib { internal static class NamespaceMarker { } }
@@ -182,11 +176,9 @@ namespace Renlarex.OfficeLine.Parameters { internal static class NamespaceMarker
 namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pelriro.Buchungserfassung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.Engine { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag.Entities { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag.Helpers { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag.Tools { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kalender { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung.Config { internal static class NamespaceMarker { } }

@@ -12,7 +12,8 @@ namespace Renlarex.Core.MultiUser
         Exclusive = 1,
         Shared = 2,
         Wait = 3,
-        NoWait = 4
+        NoWait = 4,
+        UseIt = 5
     }
 
     public class Semaphore : IDisposable
@@ -34,6 +35,8 @@ namespace Renlarex.Core.MultiUser
         /// <summary>True when another connection holds the semaphore; LockUser names it.</summary>
         public bool Failed { get; }
         public string LockUser { get; }
+        /// <summary>Who holds the semaphore, as a message for the user.</summary>
+        public string LockDescription => Failed ? Name + " " + Atom + " wird von " + LockUser + " bearbeitet." : string.Empty;
         public bool Disposed { get; private set; }
         internal int _ownerId;
         internal string LockUserName;

@@ -10,6 +10,9 @@ namespace Renlarex.Core.Tools
         private readonly Mandant _man;
         public PropertyManager(Mandant man) { _man = man; }
 
+        public PropertiesAllUsers PropertiesAllUsers => _all ?? (_all = new PropertiesAllUsers(this));
+        private PropertiesAllUsers _all;
+
         public object GetValue(int id)
         {
             using (var cmd = _man.MainDevice.GenericConnection.Connection.CreateCommand())

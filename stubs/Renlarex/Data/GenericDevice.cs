@@ -11,11 +11,20 @@ using SqlServerStandIn;
 
 namespace Renlarex.OfficeLine.Data
 {
+    [Flags]
     public enum GenericReaderBehaviour
     {
         Default = 0,
         SingleRow = 1,
-        SingleResult = 2
+        SingleResult = 2,
+        CloseConnection = 4,
+        ExecuteCommand = 8,
+        Firehose = 16,
+        Keyset = 32,
+        NoLocking = 64,
+        NoLocks = 128,
+        NonTransactional = 256,
+        ReadUncommited = 512
     }
 
     /// <summary>The ADO.NET side of a device: the real connection and its open transaction.</summary>
@@ -104,8 +113,9 @@ namespace Renlarex.OfficeLine.Data
         object ExecuteScalar();
     }
 
-    public interface IGenericReader : IDataReader
+    public interface IGenericReader : IDataReader, IGenericRecord
     {
+        bool HasRows { get; }
     }
 
     public class GenericConnection : IDisposable
@@ -194,6 +204,11 @@ namespace Renlarex.OfficeLine.Data
         public object ExecuteScalar(string sql) => NewCommand(sql).ExecuteScalar();
         public object ExecuteScalar(IGenericCommand cmd) => cmd.DbCommand.ExecuteScalar();
 
+        /// <summary>Reads the rows of <paramref name="sql"/> into a record set with a cursor; Update writes changed
+        /// fields back to the table of the FROM clause.</summary>
+        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(this, sql);
+        public IGenericRecordset OpenRecordset(string sql, bool readOnly) => new GenericRecordset(this, sql);
+
         public void Dispose()
         {
             if (_transaction != null) { _transaction.Rollback(); _transaction = null; _level = 0; }
@@ -247,6 +262,18 @@ namespace Renlarex.OfficeLine.Data
     {
         private readonly IDataReader _r;
         public GenericReader(IDataReader r) { _r = r; }
+        public bool HasRows => !(_r is DbDataReader d) || d.HasRows;
+        private object V(string name) => _r[name];
+        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(V(name));
+        public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(V(name));
+        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(V(name));
+        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(V(name));
+        public double GetDouble(string name) => Renlarex.Core.Tools.ConversionHelper.ToDouble(V(name));
+        public DateTime GetDateTime(string name) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(V(name));
+        public bool GetBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(V(name));
+        public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(V(name));
+        public DateTime? GetNullableDateTime(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (DateTime?)null : Renlarex.Core.Tools.ConversionHelper.ToDateTime(v); }
+        public decimal? GetNullableDecimal(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (decimal?)null : Renlarex.Core.Tools.ConversionHelper.ToDecimal(v); }
         public object this[int i] => _r[i];
         public object this[string name] => _r[name];
         public int Depth => _r.Depth;
@@ -316,5 +343,21 @@ namespace Renlarex.OfficeLine.Data
         public bool GetBoolean(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where));
         public decimal GetDecimal(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where));
         public DateTime GetDateTime(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where));
+
+        // With a default: the value when no row (or NULL) is found.
+        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where) ?? defaultValue);
+        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where) ?? defaultValue);
+        public short GetInt16(string field, string table, string where, short defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where) ?? defaultValue);
+        public bool GetBoolean(string field, string table, string where, bool defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where) ?? defaultValue);
+        public decimal GetDecimal(string field, string table, string where, decimal defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where) ?? defaultValue);
+        public DateTime GetDateTime(string field, string table, string where, DateTime defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where) ?? defaultValue);
+
+        /// <summary>SELECT SUM(field) FROM table WHERE where; 0 when nothing matches.</summary>
+        public decimal Sum(string field, string table, string where)
+        {
+            var sb = new StringBuilder("SELECT SUM(").Append(field).Append(") FROM ").Append(table);
+            if (!string.IsNullOrWhiteSpace(where)) sb.Append(" WHERE ").Append(where);
+            return Renlarex.Core.Tools.ConversionHelper.ToDecimal(_conn.NewCommand(sb.ToString()).ExecuteScalar());
+        }
     }
 }

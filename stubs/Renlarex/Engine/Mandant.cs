@@ -119,6 +119,23 @@ namespace Renlarex.OfficeLine.Engine
         public ParameterBag ParameterBag { get; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
+        public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
+        public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));
+        private PeriodenManager _periodenManager;
+        private WaehrungsManager _waehrungsManager;
+
+        /// <summary>Fires a GARRITIX list for this company: the context gets the list id and the company, then every
+        /// registered handler runs; false when one refuses.</summary>
+        public bool ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId listId, GarritixContextEngine context)
+        {
+            context.ListId = listId;
+            context.Mandant = this;
+            return GarritixDefinitionManager.Fire(context);
+        }
+
+        /// <summary>Host module licences (tokens such as "LagerErweitert"): the stand-in host is licensed for its base
+        /// modules only, so no token is active.</summary>
+        public bool IsLicenseTokenActive(string token) => false;
     }
 
     public class Benutzer
@@ -179,14 +196,17 @@ namespace Renlarex.OfficeLine.Engine
 
     public class GarritixContextEngine : IGarritixContext
     {
+        /// <summary>A context whose list id and company are set when it is fired (Mandant.ExecuteGARRITIX).</summary>
+        protected GarritixContextEngine() { }
+
         public GarritixContextEngine(Mandant mandant, GarritixDefinitionManager.GarritixListId listId)
         {
             Mandant = mandant;
             ListId = listId;
         }
 
-        public Mandant Mandant { get; }
-        public GarritixDefinitionManager.GarritixListId ListId { get; }
+        public Mandant Mandant { get; internal set; }
+        public GarritixDefinitionManager.GarritixListId ListId { get; internal set; }
         public string Listname => ListId.ToString();
         public bool Cancel { get; set; }
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();

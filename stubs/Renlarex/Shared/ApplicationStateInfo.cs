@@ -10,7 +10,8 @@ namespace Renlarex.OfficeLine.Shared
     {
         Information = 0,
         Warning = 1,
-        Error = 2
+        Error = 2,
+        Failure = 3
     }
 
     public class ApplicationStateInfoItem
@@ -55,12 +56,35 @@ namespace Renlarex.OfficeLine.Shared
             _items.Add(item);
         }
 
+        /// <summary>Takes over every item of another list.</summary>
+        public void Add(ApplicationStateInfo other)
+        {
+            if (other == null || ReferenceEquals(other, this)) return;
+            foreach (var i in other._items.ToList()) Add(i);
+        }
+
+        public bool IsEmpty() => _items.Count == 0;
+
+        /// <summary>Moves every item to <paramref name="target"/>; this list is empty afterwards.</summary>
+        public void MoveTo(ApplicationStateInfo target)
+        {
+            if (target == null || ReferenceEquals(target, this)) return;
+            target.Add(this);
+            _items.Clear();
+        }
+
         public void AddRange(IEnumerable<ApplicationStateInfoItem> items)
         {
             foreach (var i in items.ToList()) Add(i);
         }
 
         public ApplicationStateInfoItem AppendError(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Error);
+        public ApplicationStateInfoItem AppendError(int number, string description, string detail)
+        {
+            var item = Append(number, description, null, ApplicationStateSeverity.Error);
+            item.Detail = detail;
+            return item;
+        }
         public ApplicationStateInfoItem AppendErrorWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Error);
         public ApplicationStateInfoItem AppendWarning(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem AppendWarningWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Warning);

@@ -1,0 +1,19 @@
+// Stand-in for the Renlarex host: emptiness checks of values (Renlarex.Core.Tools.Info).
+using System;
+using System.Collections;
+
+namespace Renlarex.Core.Tools
+{
+    public static class Info
+    {
+        /// <summary>Nothing, DBNull, an empty string, an unset date (DateTime.MinValue) or an empty collection.</summary>
+        public static bool IsNullOrEmpty(object value)
+        {
+            if (value == null || value is DBNull) return true;
+            if (value is string s) return s.Length == 0;
+            if (value is DateTime d) return d == DateTime.MinValue;
+            if (value is ICollection c) return c.Count == 0;
+            return false;
+        }
+    }
+}

@@ -1,0 +1,72 @@
+// Stand-in for the Renlarex host: the company settings valid for all users, by name, read through the
+// PropertyManager (ELBELORMandanten, Eigenschaft = the ids below, numbered by the stand-in; a missing row gives the
+// default) (Renlarex.Core.Tools.PropertiesAllUsers).
+using System;
+
+namespace Renlarex.Core.Tools
+{
+    public class PropertiesAllUsers
+    {
+        private readonly PropertyManager _manager;
+
+        public PropertiesAllUsers(PropertyManager manager) { _manager = manager; }
+
+        public const int IdAuftragsbearbeitungSequentielleSpeicherung = 59001;
+        public const int IdLagerwirtschaftAuslagerungsmethode = 59002;
+        public const int IdLagerwirtschaftEinlagerungsmethode = 59003;
+        public const int IdLagerwirtschaftLagerbestandNegativ = 59004;
+        public const int IdPpsArbeitsplatzrueckmeldungenGesamtrueckmeldung = 59005;
+        public const int IdPpsFFRueckmeldungenGesamtrueckmeldung = 59006;
+        public const int IdPpsFaGemeinkostenZuschlagsArt = 59007;
+        public const int IdPpsGesamtfertigMeldungBuchungsArt = 59008;
+        public const int IdPpsLagerplatzUebernahme = 59009;
+        public const int IdPpsMaterialentnahmeBuchen = 59010;
+        public const int IdPpsMaterialrueckmeldungenGesamtrueckmeldung = 59011;
+        public const int IdPpsRueckmeldungenTeilezugang = 59012;
+        public const int IdPpsRueckmeldungenUnterbaugruppen = 59013;
+        public const int IdPpsSeriennummerncheckDuplicate = 59014;
+        public const int IdPpsSeriennummernvergabe = 59015;
+        public const int IdPpsTeilfertigmeldungKostenberechnungsArt = 59016;
+        public const int IdPpsRueckmeldungenRuestzeiten = 59017;
+
+        public short AuftragsbearbeitungSequentielleSpeicherung { get => Get(IdAuftragsbearbeitungSequentielleSpeicherung, 0); set => _set[IdAuftragsbearbeitungSequentielleSpeicherung] = value; }
+        public short LagerwirtschaftAuslagerungsmethode { get => Get(IdLagerwirtschaftAuslagerungsmethode, 10); set => _set[IdLagerwirtschaftAuslagerungsmethode] = value; }
+        public short LagerwirtschaftEinlagerungsmethode { get => Get(IdLagerwirtschaftEinlagerungsmethode, 10); set => _set[IdLagerwirtschaftEinlagerungsmethode] = value; }
+        public short LagerwirtschaftLagerbestandNegativ { get => Get(IdLagerwirtschaftLagerbestandNegativ, 0); set => _set[IdLagerwirtschaftLagerbestandNegativ] = value; }
+        public short PpsArbeitsplatzrueckmeldungenGesamtrueckmeldung { get => Get(IdPpsArbeitsplatzrueckmeldungenGesamtrueckmeldung, 0); set => _set[IdPpsArbeitsplatzrueckmeldungenGesamtrueckmeldung] = value; }
+        public short PpsFFRueckmeldungenGesamtrueckmeldung { get => Get(IdPpsFFRueckmeldungenGesamtrueckmeldung, 0); set => _set[IdPpsFFRueckmeldungenGesamtrueckmeldung] = value; }
+        public short PpsFaGemeinkostenZuschlagsArt { get => Get(IdPpsFaGemeinkostenZuschlagsArt, 0); set => _set[IdPpsFaGemeinkostenZuschlagsArt] = value; }
+        public short GetPpsFaGemeinkostenZuschlagsArt() => Get(IdPpsFaGemeinkostenZuschlagsArt, 0);
+        public short GetPpsFaGemeinkostenZuschlagsArt(short defaultValue) => Get(IdPpsFaGemeinkostenZuschlagsArt, defaultValue);
+        public short PpsGesamtfertigMeldungBuchungsArt { get => Get(IdPpsGesamtfertigMeldungBuchungsArt, 0); set => _set[IdPpsGesamtfertigMeldungBuchungsArt] = value; }
+        public short PpsLagerplatzUebernahme(short defaultValue) => Get(IdPpsLagerplatzUebernahme, defaultValue);
+        public short PpsMaterialentnahmeBuchen { get => Get(IdPpsMaterialentnahmeBuchen, 0); set => _set[IdPpsMaterialentnahmeBuchen] = value; }
+        public short PpsMaterialrueckmeldungenGesamtrueckmeldung { get => Get(IdPpsMaterialrueckmeldungenGesamtrueckmeldung, 0); set => _set[IdPpsMaterialrueckmeldungenGesamtrueckmeldung] = value; }
+        public short PpsRueckmeldungenTeilezugang { get => Get(IdPpsRueckmeldungenTeilezugang, 0); set => _set[IdPpsRueckmeldungenTeilezugang] = value; }
+        public short PpsRueckmeldungenUnterbaugruppen { get => Get(IdPpsRueckmeldungenUnterbaugruppen, 0); set => _set[IdPpsRueckmeldungenUnterbaugruppen] = value; }
+        public short PpsSeriennummerncheckDuplicate { get => Get(IdPpsSeriennummerncheckDuplicate, 0); set => _set[IdPpsSeriennummerncheckDuplicate] = value; }
+        public short PpsSeriennummernvergabe { get => Get(IdPpsSeriennummernvergabe, 0); set => _set[IdPpsSeriennummernvergabe] = value; }
+        public short PpsTeilfertigmeldungKostenberechnungsArt { get => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, 0); set => _set[IdPpsTeilfertigmeldungKostenberechnungsArt] = value; }
+        public short GetPpsTeilfertigmeldungKostenberechnungsArt() => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, 0);
+        public short GetPpsTeilfertigmeldungKostenberechnungsArt(short defaultValue) => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, defaultValue);
+        public short GetPpsRueckmeldungenRuestzeiten(short defaultValue) => Get(IdPpsRueckmeldungenRuestzeiten, defaultValue);
+
+        public bool GetBoolean(int id, bool defaultValue)
+        {
+            var v = _manager.GetValue(id);
+            return v == null ? defaultValue : ConversionHelper.ToBoolean(v);
+        }
+
+        public short GetInt16(int id) => Get(id, 0);
+
+        // values set in this session win over the stored ones
+        private readonly System.Collections.Generic.Dictionary<int, short> _set = new System.Collections.Generic.Dictionary<int, short>();
+
+        private short Get(int id, short defaultValue)
+        {
+            if (_set.TryGetValue(id, out var s)) return s;
+            var v = _manager.GetValue(id);
+            return v == null ? defaultValue : ConversionHelper.ToInt16(v);
+        }
+    }
+}

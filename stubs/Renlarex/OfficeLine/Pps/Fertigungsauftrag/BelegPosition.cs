@@ -1,0 +1,70 @@
+// Stand-in for the Renlarex host: a position of a production order (material, operation, work place, ...)
+// read from ELBELORPpsFaBelegePositionen (Renlarex.OfficeLine.Pps.Fertigungsauftrag.BelegPosition).
+using System;
+using System.Collections.Generic;
+using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Engine;
+
+namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
+{
+    public class BelegPosition
+    {
+        public BelegPosition() { }
+
+        internal BelegPosition(IGenericReader r)
+        {
+            BelegHandle = r.GetInt32("BelID");
+            BelegPositionsHandle = r.GetInt32("BelPosID");
+            Position = r.GetInt16("Position");
+            RessourceTyp = r.GetString("RessourceTyp");
+            RessourceNummer = r.GetString("RessourceNummer");
+            AuspraegungsHandle = r.GetInt32("AuspraegungID");
+            PlatzHandle = r.GetInt32("PlatzID");
+            Menge = r.GetDecimal("Menge");
+            MengeNks = r.GetInt16("MengeNKS");
+            Umrechnungsfaktor = r.GetDecimal("Umrechnungsfaktor");
+            IstEinmalmenge = r.GetInt16("IstEinmalmenge");
+            Sollmenge = r.GetDecimal("Sollmenge");
+            Fertigungsmenge = r.GetDecimal("Fertigungmenge");
+            IstMenge = r.GetDecimal("Istmenge");
+            Preis = r.GetDecimal("Preis");
+            Materialteileart = r.GetString("Materialteileart");
+            SollRuestzeitText = r.GetString("Ruestzeittext");
+            StueckzeitText = r.GetString("Stueckzeittext");
+            FremdfertigerKonto = r.GetString("Fremdfertiger");
+            Leistungsgrad = r.GetDecimal("Leistungsgrad");
+        }
+
+        public int BelegHandle { get; set; }
+        public int BelegPositionsHandle { get; set; }
+        public short Position { get; set; }
+        /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
+        public string RessourceTyp { get; set; } = string.Empty;
+        public string RessourceNummer { get; set; } = string.Empty;
+        public int AuspraegungsHandle { get; set; }
+        public int PlatzHandle { get; set; }
+        public decimal Menge { get; set; }
+        public short MengeNks { get; set; }
+        public decimal Umrechnungsfaktor { get; set; }
+        /// <summary>The ERP's flag (-1/0).</summary>
+        public short IstEinmalmenge { get; set; }
+        public decimal Sollmenge { get; set; }
+        public decimal Fertigungsmenge { get; set; }
+        public decimal IstMenge { get; set; }
+        public decimal Preis { get; set; }
+        public string Materialteileart { get; set; } = string.Empty;
+        public string SollRuestzeitText { get; set; } = string.Empty;
+        public string StueckzeitText { get; set; } = string.Empty;
+        public string FremdfertigerKonto { get; set; } = string.Empty;
+        public decimal Leistungsgrad { get; set; }
+        public bool IstAktiv { get; set; } = true;
+        public List<ArbeitsgangPosition> ArbeitsgangPositionen { get; } = new List<ArbeitsgangPosition>();
+
+        internal void LoadArbeitsgaenge(Mandant mandant)
+        {
+            using (var r = mandant.MainDevice.GenericConnection.ExecuteReader("SELECT * FROM ELBELORPpsFaBelegeAGPositionen WHERE Mandant = " + mandant.Id
+                                                                              + " AND BelPosID = " + BelegPositionsHandle + " ORDER BY Position, BelAGPosID"))
+                while (r.Read()) ArbeitsgangPositionen.Add(new ArbeitsgangPosition(r));
+        }
+    }
+}

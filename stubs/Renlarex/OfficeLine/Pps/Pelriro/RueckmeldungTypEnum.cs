@@ -1,0 +1,23 @@
+// Stand-in for the Renlarex host: the feedback types of production (Renlarex.OfficeLine.Pps.Pelriro.RueckmeldungTypEnum).
+using System;
+using System.Collections.Generic;
+
+namespace Renlarex.OfficeLine.Pps.Pelriro
+{
+    public enum RueckmeldungTypEnum : short
+    {
+        // the values of ELBELORPpsRueckmeldungen.Typ
+        Arbeitsplatz = 1,
+        ArbeitsplatzRuesten = 1,
+        ArbeitsplatzStueck = 1,
+        Artikelentnahme = 2,
+        Materialrueckmeldung = 2,
+        Kosten = 3,
+        StillstandZurueckgesetzt = 4,
+        FremdfertigungAbgeschlossen = 5,
+        Fertigungsmeldung = 6,
+        Fertigmeldung = 6,
+        Verschnitt = 7,
+        Notiz = 9
+    }
+}

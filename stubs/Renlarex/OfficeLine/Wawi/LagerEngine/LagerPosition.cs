@@ -1,0 +1,22 @@
+// Stand-in for the Renlarex host: one stock position of a booking or document position, a bin with quantity,
+// batches and serial numbers (Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition).
+using System;
+
+namespace Renlarex.OfficeLine.Wawi.LagerEngine
+{
+    public class LagerPosition
+    {
+        public int PlatzHandle { get; set; }
+        public string Kurzbezeichnung { get; set; } = string.Empty;
+        public decimal Menge { get; set; }
+        public decimal MengeBasis { get; set; }
+        public decimal Bestand { get; set; }
+        /// <summary>The booking writes the stock at once instead of through the batch run.</summary>
+        public bool BestandBuchen { get; set; }
+        public int LagerbuchungHandle { get; set; }
+        public int LagerbuchungHandleNew { get; set; }
+        public int RueckmeldungHandle { get; set; }
+        public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
+        public SeriennummernEintragCollection SeriennummernEintraege { get; set; } = new SeriennummernEintragCollection();
+    }
+}

@@ -1,0 +1,11 @@
+// Stand-in for the Renlarex host: a serial number entry of a stock position
+// (Renlarex.OfficeLine.Wawi.LagerEngine.SeriennummernEintrag).
+using System;
+
+namespace Renlarex.OfficeLine.Wawi.LagerEngine
+{
+    public class SeriennummernEintrag
+    {
+        public string Seriennummer { get; set; } = string.Empty;
+    }
+}

@@ -1,0 +1,11 @@
+// Stand-in for the Renlarex host: the kind of a demand originator of the disposition; the feedback engine stores and
+// reads it as a number (Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher).
+namespace Renlarex.OfficeLine.Wawi.Tools
+{
+    public enum DispositionBedarfsverursacher : short
+    {
+        None = 0,
+        Kundenauftragposition = 1,
+        FertigungsauftragPosition = 2
+    }
+}
