@@ -1100,6 +1100,23 @@ CREATE TABLE ELBELORLagerplatzbestaendeChargen (
     PRIMARY KEY (Mandant, BestandsID, Charge)
 )
 GO
+CREATE TABLE ELBELORPpsRessourcenKopf (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    Variante varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    [Status] varchar(1) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    DimText varchar(255) NULL,
+    Zeichnungsnummer varchar(255) NULL,
+    Memo varchar(max) NULL,
+    LosVon decimal(21,8) NULL,
+    LosBis decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungID)
+)
+GO
 -- 011: the user's e-mail address (sender of BasicFunctions.SendMail when none is given).
 ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
 GO

@@ -1,33 +1,31 @@
-// Stand-in for the Renlarex host type Renlarex.Core.MultiUser.SerializationWaitHandle: serialises a kind of work
-// (e.g. stock bookings) across connections: GetLockedHandle waits until it holds the named semaphore; Dispose
-// releases it.
+// Stand-in for the Renlarex host: a named lock over all connections of a company, waited for until free and
+// released on Dispose (Renlarex.Core.MultiUser.SerializationWaitHandle).
 using System;
 using System.Threading;
 
 namespace Renlarex.Core.MultiUser
 {
-    public sealed class SerializationWaitHandle : IDisposable
+    public class SerializationWaitHandle : IDisposable
     {
-        private Semaphore _sema;
-        private SerializationWaitHandle(Semaphore sema) { _sema = sema; }
+        private readonly Semaphore _semaphore;
 
-        public string Name => _sema?.Name;
+        private SerializationWaitHandle(Semaphore semaphore) { _semaphore = semaphore; }
 
+        public static SerializationWaitHandle GetLockedHandle(MultiUserServiceMain service, string name)
+        {
+            Semaphore s;
+            while ((s = service.AquireSemaphore("SerializationWaitHandle", name, SemaphoreLockMode.Exclusive)).Failed) Thread.Sleep(100);
+            return new SerializationWaitHandle(s);
+        }
+
+        /// <summary>The same through the semaphore side of the multi-user service.</summary>
         public static SerializationWaitHandle GetLockedHandle(ISemaphoreService service, string name)
         {
-            var sema = service.AquireSemaphore(name, "Serialization", SemaphoreLockMode.Exclusive);
-            while (sema.Failed)
-            {
-                Thread.Sleep(100);
-                sema = service.AquireSemaphore(name, "Serialization", SemaphoreLockMode.Exclusive);
-            }
-            return new SerializationWaitHandle(sema);
+            Semaphore s;
+            while ((s = service.AquireSemaphore("SerializationWaitHandle", name, SemaphoreLockMode.Exclusive)).Failed) Thread.Sleep(100);
+            return new SerializationWaitHandle(s);
         }
 
-        public void Dispose()
-        {
-            _sema?.Dispose();
-            _sema = null;
-        }
+        public void Dispose() => _semaphore.Dispose();
     }
 }

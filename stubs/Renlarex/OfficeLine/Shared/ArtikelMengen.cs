@@ -1,21 +1,17 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Shared.ArtikelMengen: conversion between an article's
 // quantity units.
-using System;
 
 namespace Renlarex.OfficeLine.Shared
 {
     public static class ArtikelMengen
     {
-        /// <summary>
-        /// toBasis True: menge (in the unit) × faktor = base quantity; False: base quantity ÷ faktor = menge in the unit.
-        /// The result is rounded (away from zero) to nachkommastellen decimals; rundungsart is the host's rounding mode
-        /// (0 = commercial).
-        /// </summary>
-        public static decimal Transform(decimal menge, decimal faktor, bool toBasis, short nachkommastellen, short rundungsart)
+        /// <summary>To the base unit (isBasisMenge) the quantity is multiplied by the factor, otherwise divided; a
+        /// factor of 0 leaves it as it is. Rounded to the decimals, rundungArt 1 up, 2 down.</summary>
+        public static decimal Transform(decimal menge, decimal umrechnungFaktor, bool isBasisMenge, short nachkommastellen, short rundungArt)
         {
-            if (faktor == 0) faktor = 1;
-            var value = toBasis ? menge * faktor : menge / faktor;
-            return Math.Round(value, Math.Max((short)0, Math.Min(nachkommastellen, (short)28)), MidpointRounding.AwayFromZero);
+            if (umrechnungFaktor == 0) return menge;
+            var mg = isBasisMenge ? menge * umrechnungFaktor : menge / umrechnungFaktor;
+            return Mathematic.Round(mg, nachkommastellen, rundungArt);
         }
     }
 }

@@ -1,7 +1,159 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg.
+// Stand-in for the Renlarex host: a production order (FA) read from ELBELORPpsFaBelege with its positions,
+// and its sub-assembly orders (Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg).
+using System;
+using System.Collections.Generic;
+using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 {
     public class Beleg
     {
+        private readonly Mandant _mandant;
+
+        public Beleg(Mandant mandant) { _mandant = mandant; }
+
+        public int BelegHandle { get; set; }
+        public int StrukturHandle { get; set; }
+        public string Artikelnummer { get; set; } = string.Empty;
+        public int AuspraegungsHandle { get; set; }
+        public int PlatzHandle { get; set; }
+        public string Fertigungsart { get; set; } = string.Empty;
+        public decimal Sollmenge { get; set; }
+        public decimal Fertigungsmenge { get; set; }
+        public decimal IstMenge { get; set; }
+        public bool IstAktiv { get; set; }
+        public bool IstBeendet { get; set; }
+        public List<BelegPosition> Positionen { get; } = new List<BelegPosition>();
+        /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
+        public List<Beleg> Belege { get; } = new List<Beleg>();
+        public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
+        public string Variante { get; set; } = string.Empty;
+        public string Bezeichnung1 { get; set; } = string.Empty;
+        public string Bezeichnung2 { get; set; } = string.Empty;
+        public string Matchcode { get; set; } = string.Empty;
+        public string DimensionsText { get; set; } = string.Empty;
+        public string Zeichnungsnummer { get; set; } = string.Empty;
+        public string Memo { get; set; } = string.Empty;
+        public DateTime SollStarttermin { get; set; }
+        public DateTime SollEndtermin { get; set; }
+        public short TerminierungsArt { get; set; }
+        public bool LossgroessenBeachten { get; set; }
+        public string GeaendertVon { get; set; } = string.Empty;
+        public DateTime GeaendertAm { get; set; }
+
+        public void Initialize()
+        {
+            Positionen.Clear();
+            Belege.Clear();
+            Errors.Clear();
+        }
+
+        public bool Load(int belegHandle) => Load(belegHandle, false);
+
+        /// <summary>
+        /// Writes the order head set on this object as a new production order (ELBELORPpsFaBelege) under a new BelID
+        /// (its own structure); false with Errors when the article is unknown. Sub-assembly orders
+        /// (<paramref name="mitUnterbaugruppen"/>) come from the positions of the bill of resources, which the stand-in
+        /// does not keep: none are made.
+        /// </summary>
+        public bool Create(bool mitUnterbaugruppen, bool mitTransaktion)
+        {
+            Errors.Clear();
+            if (!_mandant.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer)))
+            {
+                Errors.AppendError(5100, "Artikel " + Artikelnummer + " ist nicht vorhanden.");
+                return false;
+            }
+            BelegHandle = _mandant.MainDevice.GetTan("ELBELORPpsFaBelege", _mandant.Id);
+            StrukturHandle = BelegHandle;
+            if (PlatzHandle == 0) PlatzHandle = _mandant.MainDevice.Lookup.GetInt32("PlatzID", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer));
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand(
+                "INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Variante, AuspraegungID, PlatzID, Bezeichnung1, Bezeichnung2, Matchcode, Memo, Zeichnungsnummer, DimText, "
+                + "Terminierung, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, Aktiv, AngelegtVon, AngelegtAm) "
+                + "VALUES (@id, @man, @id, @jahr, @id, @artikel, @variante, @auspraegung, @platz, @bez1, @bez2, @matchcode, @memo, @zeichnung, @dim, @term, @soll, @fertigung, 0, @start, @ende, -1, @von, @am)");
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("jahr", typeof(short), (short)SollStarttermin.Year);
+            cmd.AppendInParameter("artikel", typeof(string), Artikelnummer);
+            cmd.AppendInParameter("variante", typeof(string), Variante);
+            cmd.AppendInParameter("auspraegung", typeof(int), AuspraegungsHandle);
+            cmd.AppendInParameter("platz", typeof(int), PlatzHandle);
+            cmd.AppendInParameter("bez1", typeof(string), Bezeichnung1);
+            cmd.AppendInParameter("bez2", typeof(string), Bezeichnung2);
+            cmd.AppendInParameter("matchcode", typeof(string), Matchcode);
+            cmd.AppendInParameter("memo", typeof(string), Memo);
+            cmd.AppendInParameter("zeichnung", typeof(string), Zeichnungsnummer);
+            cmd.AppendInParameter("dim", typeof(string), DimensionsText);
+            cmd.AppendInParameter("term", typeof(short), TerminierungsArt);
+            cmd.AppendInParameter("soll", typeof(decimal), Sollmenge);
+            cmd.AppendInParameter("fertigung", typeof(decimal), Fertigungsmenge);
+            cmd.AppendInParameter("start", typeof(DateTime), SollStarttermin);
+            cmd.AppendInParameter("ende", typeof(DateTime), SollEndtermin);
+            cmd.AppendInParameter("von", typeof(string), _mandant.Benutzer.Name);
+            cmd.AppendInParameter("am", typeof(DateTime), DateTime.Now);
+            cmd.ExecuteNonQuery();
+            IstAktiv = true;
+            return true;
+        }
+
+        /// <summary>Reads the order and its positions; false (and an error) when it does not exist.</summary>
+        public bool Load(int belegHandle, bool mitUnterbaugruppen)
+        {
+            Initialize();
+            var conn = _mandant.MainDevice.GenericConnection;
+            using (var r = conn.ExecuteReader("SELECT * FROM ELBELORPpsFaBelege WHERE Mandant = " + _mandant.Id + " AND BelID = " + belegHandle))
+            {
+                if (!r.Read())
+                {
+                    Errors.AppendError(5100, "Fertigungsauftrag " + belegHandle + " ist nicht vorhanden.");
+                    return false;
+                }
+                BelegHandle = belegHandle;
+                StrukturHandle = r.GetInt32("StrukturID");
+                Artikelnummer = r.GetString("Artikelnummer");
+                AuspraegungsHandle = r.GetInt32("AuspraegungID");
+                PlatzHandle = r.GetInt32("PlatzID");
+                Fertigungsart = r.GetString("Fertigungsart");
+                Sollmenge = r.GetDecimal("Sollmenge");
+                Fertigungsmenge = r.GetDecimal("Fertigungmenge");
+                IstMenge = r.GetDecimal("Istmenge");
+                IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
+                IstBeendet = r.GetDBBoolean("IstBeendet");
+            }
+            using (var r = conn.ExecuteReader("SELECT * FROM ELBELORPpsFaBelegePositionen WHERE Mandant = " + _mandant.Id + " AND BelID = " + belegHandle + " ORDER BY Position, BelPosID"))
+                while (r.Read()) Positionen.Add(new BelegPosition(r));
+            foreach (var p in Positionen) p.LoadArbeitsgaenge(_mandant);
+            if (mitUnterbaugruppen && StrukturHandle != 0)
+            {
+                var ids = new List<int>();
+                using (var r = conn.ExecuteReader("SELECT BelID FROM ELBELORPpsFaBelege WHERE Mandant = " + _mandant.Id + " AND StrukturID = " + StrukturHandle + " AND BelID <> " + belegHandle + " ORDER BY BelID"))
+                    while (r.Read()) ids.Add(Convert.ToInt32(r.GetValue(0)));
+                foreach (var id in ids)
+                {
+                    var sub = new Beleg(_mandant);
+                    if (sub.Load(id, false)) Belege.Add(sub);
+                }
+            }
+            return true;
+        }
+
+        /// <summary>Marks the order as ended (IstBeendet, actual end date).</summary>
+        public bool BelegBeenden(int belegHandle, Mandant mandant, bool mitUnterbaugruppen)
+        {
+            var cmd = mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET IstBeendet = -1, Istendtermin = @ende WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("ende", typeof(DateTime), DateTime.Now);
+            cmd.AppendInParameter("man", typeof(short), mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), belegHandle);
+            if (cmd.ExecuteNonQuery() == 0)
+            {
+                Errors.AppendError(5100, "Fertigungsauftrag " + belegHandle + " ist nicht vorhanden.");
+                return false;
+            }
+            if (belegHandle == BelegHandle) IstBeendet = true;
+            return true;
+        }
     }
 }

@@ -1,5 +1,7 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag: one batch and its quantity
-// on a stock position (stock row BestandsHandle).
+// Stand-in for the Renlarex host: a batch entry of a stock position, batch number and quantity
+// (Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag).
+using System;
+
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class ChargenEintrag

@@ -1,5 +1,7 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition: a quantity on one storage bin
-// (PlatzHandle = ELBELORLagerplaetze.PlatzID) with its batches and serial numbers.
+// Stand-in for the Renlarex host: one stock position of a booking or document position, a bin with quantity,
+// batches and serial numbers (Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition).
+using System;
+
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class LagerPosition
@@ -10,6 +12,11 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public decimal MengeBasis { get; set; }
         public decimal Bestand { get; set; }
         public string Text { get; set; } = string.Empty;
+        /// <summary>The booking writes the stock at once instead of through the batch run.</summary>
+        public bool BestandBuchen { get; set; }
+        public int LagerbuchungHandle { get; set; }
+        public int LagerbuchungHandleNew { get; set; }
+        public int RueckmeldungHandle { get; set; }
         public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
         public SeriennummernEintragCollection SeriennummernEintraege { get; set; } = new SeriennummernEintragCollection();
     }

@@ -8,20 +8,24 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
     public class Lagerbewegungsart
     {
         private readonly Mandant _man;
-        private string _bewegungsart;
+        private string _bewegungsart = string.Empty;
+
+        /// <summary>A movement type given by its code only (no lookup).</summary>
+        public Lagerbewegungsart() { }
 
         public Lagerbewegungsart(Mandant man, DateTime applikationsDatum)
         {
             _man = man;
         }
 
-        /// <summary>Setting the code reads the movement type's row; an unknown code leaves Wirkung 0 and Bezeichnung empty.</summary>
+        /// <summary>Setting the code reads the movement type's row (with a company); an unknown code leaves Wirkung 0 and Bezeichnung empty.</summary>
         public string Bewegungsart
         {
             get => _bewegungsart;
             set
             {
                 _bewegungsart = value;
+                if (_man == null) return;
                 var where = "Mandant = " + _man.Id + " AND Bewegungsart = '" + (value ?? string.Empty).Replace("'", "''") + "'";
                 Wirkung = _man.MainDevice.Lookup.GetInt16("Wirkung", "ELBELORLagerbewegungsarten", where);
                 Bezeichnung = _man.MainDevice.Lookup.GetString("Bezeichnung", "ELBELORLagerbewegungsarten", where);

@@ -1,11 +1,13 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung: one stock booking of an
-// article on storage bins. Save books it in the company database: an issue lowers the stock row of
-// (source bin, article, variant) in ELBELORLagerplatzbestaende, a receipt raises the one of the target bin, a transfer
-// does both; batches go to ELBELORLagerplatzbestaendeChargen, serial numbers to ELBELORLagerplatzbestaendeSerienNr,
-// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle (its job to
-// ELBELORLagerplatzbuchungenJobs).
+// Stand-in for the Renlarex host: one stock movement from a source bin and/or to a target bin, stored in
+// ELBELORLagerplatzbuchungen, the stock in ELBELORLagerplatzbestaende (and ...SerienNr)
+// (Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung; Lagerbewegungsart is its movement type).
+// Save(herkunft, ziel, job, trotzWarnung, …) books as 011 calls it: an issue lowers the stock row of (source bin,
+// article, variant) by MengeLager, a receipt raises the one of the target bin, a transfer does both; batches go to
+// ELBELORLagerplatzbestaendeChargen, serial numbers to ELBELORLagerplatzbestaendeSerienNr.
 using System;
+using System.Collections.Generic;
 using System.Globalization;
+using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
@@ -14,38 +16,152 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class LagerplatzBuchung
     {
-        private readonly Mandant _man;
+        private readonly Mandant _mandant;
+        private Lagerplatz _quelle;
+        private Lagerplatz _ziel;
 
-        public LagerplatzBuchung(Mandant man, DateTime applikationsDatum, short mandantenJahr)
+        public LagerplatzBuchung(Mandant mandant, DateTime datum, short mandantenJahr, bool readOnly)
         {
-            _man = man;
-            ApplikationsDatum = applikationsDatum;
+            _mandant = mandant;
+            Bewegungsdatum = datum.Date;
             MandantenJahr = mandantenJahr;
-            Bewegungsdatum = applikationsDatum;
+        }
+
+        public LagerplatzBuchung(Mandant mandant, DateTime applikationsDatum, short mandantenJahr) : this(mandant, applikationsDatum, mandantenJahr, false)
+        {
+            ApplikationsDatum = applikationsDatum;
         }
 
         public DateTime ApplikationsDatum { get; }
-        public short MandantenJahr { get; }
-        public Lagerbewegungsart Lagerbewegungsart { get; set; }
+        public short MandantenJahr { get; set; }
+        public Lagerbewegungsart Lagerbewegungsart { get; set; } = new Lagerbewegungsart();
         public string Bewegungsart { get; set; }
         public int BuchungsHandle { get; set; }
-        public string Referenz { get; set; }
         public string Memo { get; set; }
-        public DateTime Bewegungsdatum { get; set; }
-        public string Artikelnummer { get; set; }
+        public decimal Einzelpreis { get; set; }
+        public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
+        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public Renlarex.OfficeLine.Wawi.Basic.Message Message { get; set; }
+        public string Artikelnummer { get; set; } = string.Empty;
         public int AuspraegungsHandle { get; set; }
+        public DateTime Bewegungsdatum { get; set; }
+        public int BuchungsHandleNew { get; set; }
         public decimal MengeBasis { get; set; }
         public decimal MengeLager { get; set; }
         public decimal Einstandspreis { get; set; }
-        public decimal Einzelpreis { get; set; }
-        public bool SerienNummernPflichtigkeit { get; set; }
-        public SeriennummernEintragCollection SerienNummernCollection { get; set; } = new SeriennummernEintragCollection();
+        public string Referenz { get; set; } = string.Empty;
         public bool ChargenPflichtigkeit { get; set; }
+        public bool SerienNummernPflichtigkeit { get; set; }
         public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
-        public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public SeriennummernEintragCollection SerienNummernCollection { get; set; } = new SeriennummernEintragCollection();
+        public LagerPosition LagerPosition { get; set; }
+        public bool LagerBewegungsProtokollDeactivate { get; set; }
+        public bool IstGespeichert { get; private set; }
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
-        public Renlarex.OfficeLine.Wawi.Basic.Message Message { get; set; }
+
+        /// <summary>Checks the movement: article, bins, quantity, batches and serial numbers, and on a withdrawal
+        /// the stock of the source bin. With <paramref name="bestandBuchen"/> a valid movement is booked at once.</summary>
+        public bool Validate(Lagerplatz quelle, Lagerplatz ziel, bool jobCleared, bool nurPruefen, bool bestandBuchen)
+        {
+            _quelle = quelle;
+            _ziel = ziel;
+            Errors.Clear();
+            var platzQuelle = quelle?.PlatzHandle ?? 0;
+            var platzZiel = ziel?.PlatzHandle ?? 0;
+            if (!_mandant.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer)))
+                Errors.AppendError(7001, "Artikel " + Artikelnummer + " ist nicht vorhanden.");
+            if (platzQuelle == 0 && platzZiel == 0)
+                Errors.AppendError(7002, "Kein Lagerplatz angegeben.");
+            if (MengeBasis == 0)
+                Errors.AppendError(7003, "Die Menge ist 0.");
+            if (ChargenPflichtigkeit && (ChargenCollection == null || ChargenCollection.Count == 0))
+                Errors.AppendError(7004, "Artikel " + Artikelnummer + " ist chargenpflichtig: keine Charge angegeben.");
+            if (SerienNummernPflichtigkeit && (SerienNummernCollection == null || SerienNummernCollection.Count != Math.Abs(Math.Truncate(MengeBasis))))
+                Errors.AppendError(7005, "Artikel " + Artikelnummer + " ist seriennummernpflichtig: die Zahl der Seriennummern passt nicht zur Menge.");
+            if (platzQuelle != 0 && Errors.Count == 0)
+            {
+                quelle.GetBestandArtikel(Artikelnummer, AuspraegungsHandle);
+                if (quelle.Bestand < MengeBasis)
+                    Errors.AppendError(7006, "Bestand auf Lagerplatz " + platzQuelle + " reicht nicht (" + quelle.Bestand + " < " + MengeBasis + ").");
+            }
+            if (Errors.Count > 0) return false;
+            if (bestandBuchen && !nurPruefen) Save(null);
+            return true;
+        }
+
+        /// <summary>Writes the movement and changes the stock of both bins.</summary>
+        public bool Save(LagerJob job) => Save(job, _quelle, _ziel);
+
+        public bool Save(LagerJob job, Lagerplatz quelle, Lagerplatz ziel)
+        {
+            if (IstGespeichert) return true;
+            if (BuchungsHandleNew == 0) BuchungsHandleNew = _mandant.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _mandant.Id);
+            var platzQuelle = quelle?.PlatzHandle ?? 0;
+            var platzZiel = ziel?.PlatzHandle ?? 0;
+            var charge = ChargenPflichtigkeit && ChargenCollection != null && ChargenCollection.Count > 0 ? ChargenCollection[0].Charge : string.Empty;
+            var conn = _mandant.MainDevice.GenericConnection;
+            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, JobID, Jahr, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, "
+                                                 + "PlatzIDQuelle, PlatzIDZiel, Charge, MengeBasis, MengeLager, Einstandspreis, Referenz) "
+                                                 + "VALUES (@man, @id, @job, @jahr, @art, @datum, @artikel, @auspraegung, @quelle, @ziel, @charge, @basis, @lager, @ek, @ref)");
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BuchungsHandleNew);
+            cmd.AppendInParameter("job", typeof(int), job == null ? 0 : (job.JobHandle != 0 ? job.JobHandle : job.JobHandleNew));
+            cmd.AppendInParameter("jahr", typeof(short), MandantenJahr);
+            cmd.AppendInParameter("art", typeof(string), Lagerbewegungsart.Bewegungsart);
+            cmd.AppendInParameter("datum", typeof(DateTime), Bewegungsdatum);
+            cmd.AppendInParameter("artikel", typeof(string), Artikelnummer);
+            cmd.AppendInParameter("auspraegung", typeof(int), AuspraegungsHandle);
+            cmd.AppendInParameter("quelle", typeof(int), platzQuelle);
+            cmd.AppendInParameter("ziel", typeof(int), platzZiel);
+            cmd.AppendInParameter("charge", typeof(string), charge);
+            cmd.AppendInParameter("basis", typeof(decimal), MengeBasis);
+            cmd.AppendInParameter("lager", typeof(decimal), MengeLager);
+            cmd.AppendInParameter("ek", typeof(decimal), Einstandspreis);
+            cmd.AppendInParameter("ref", typeof(string), Referenz);
+            cmd.ExecuteNonQuery();
+            var serien = SerienNummernPflichtigkeit ? SerienNummernCollection : null;
+            if (platzQuelle != 0) BestandAendern(_mandant, platzQuelle, Artikelnummer, AuspraegungsHandle, charge, -MengeBasis, serien);
+            if (platzZiel != 0) BestandAendern(_mandant, platzZiel, Artikelnummer, AuspraegungsHandle, charge, MengeBasis, serien);
+            IstGespeichert = true;
+            return true;
+        }
+
+        internal static void BestandAendern(Mandant mandant, int platz, string artikel, int auspraegung, string charge, decimal menge, IEnumerable<SeriennummernEintrag> serien)
+        {
+            var conn = mandant.MainDevice.GenericConnection;
+            var where = "Mandant = " + mandant.Id + " AND PlatzID = " + platz + " AND Artikelnummer = " + SqlStrings.ToSqlString(artikel)
+                        + " AND AuspraegungID = " + auspraegung + " AND ISNULL(Charge, '') = " + SqlStrings.ToSqlString(charge ?? string.Empty);
+            var id = ConversionHelper.ToInt32(conn.Lookup.GetValue("BestandsID", "ELBELORLagerplatzbestaende", where));
+            if (id == 0)
+            {
+                id = mandant.MainDevice.GetTan("ELBELORLagerplatzbestaende", mandant.Id);
+                var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) "
+                                                     + "VALUES (@man, @id, @platz, @artikel, @auspraegung, @charge, 0)");
+                ins.AppendInParameter("man", typeof(short), mandant.Id);
+                ins.AppendInParameter("id", typeof(int), id);
+                ins.AppendInParameter("platz", typeof(int), platz);
+                ins.AppendInParameter("artikel", typeof(string), artikel);
+                ins.AppendInParameter("auspraegung", typeof(int), auspraegung);
+                ins.AppendInParameter("charge", typeof(string), charge ?? string.Empty);
+                ins.ExecuteNonQuery();
+            }
+            var upd = conn.CreateSqlStringCommand("UPDATE ELBELORLagerplatzbestaende SET Bestand = ISNULL(Bestand, 0) + @menge WHERE Mandant = @man AND BestandsID = @id");
+            upd.AppendInParameter("menge", typeof(decimal), menge);
+            upd.AppendInParameter("man", typeof(short), mandant.Id);
+            upd.AppendInParameter("id", typeof(int), id);
+            upd.ExecuteNonQuery();
+            if (serien == null) return;
+            foreach (var s in serien)
+            {
+                var sn = conn.CreateSqlStringCommand(menge > 0
+                    ? "INSERT INTO ELBELORLagerplatzbestaendeSerienNr (Mandant, BestandsID, Seriennummer) VALUES (@man, @id, @sn)"
+                    : "DELETE FROM ELBELORLagerplatzbestaendeSerienNr WHERE Mandant = @man AND BestandsID = @id AND Seriennummer = @sn");
+                sn.AppendInParameter("man", typeof(short), mandant.Id);
+                sn.AppendInParameter("id", typeof(int), id);
+                sn.AppendInParameter("sn", typeof(string), s.Seriennummer);
+                sn.ExecuteNonQuery();
+            }
+        }
 
         /// <summary>
         /// Books the movement. False with Errors filled when the article or a needed bin is unknown, or an issue
@@ -55,9 +171,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public bool Save(Lagerplatz herkunft, Lagerplatz ziel, LagerJob lagerJob, bool trotzWarnungSpeichern, bool mitDispo, bool mitTransaktion, bool mitGarritix, bool nurPruefen)
         {
             Errors.Clear();
-            var art = Lagerbewegungsart ?? new Lagerbewegungsart(_man, ApplikationsDatum) { Bewegungsart = Bewegungsart };
+            var art = Lagerbewegungsart;
             if (!art.Existiert) Errors.AppendError(25020, "Lagerbewegungsart '" + art.Bewegungsart + "' ist nicht vorhanden.");
-            if (!_man.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _man.Id + " AND Artikelnummer = " + Quote(Artikelnummer)))
+            if (!_mandant.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + Quote(Artikelnummer)))
                 Errors.AppendError(25020, "Artikel '" + Artikelnummer + "' ist nicht vorhanden.");
             bool abgang = art.IstAbgang || art.IstUmbuchung, zugang = art.IstZugang || art.IstUmbuchung;
             if (abgang && !PlatzExists(herkunft)) Errors.AppendError(25020, "Herkunftslagerplatz fehlt oder ist nicht vorhanden.");
@@ -66,7 +182,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 
             if (abgang && !trotzWarnungSpeichern)
             {
-                var bestand = _man.MainDevice.Lookup.GetDecimal("Bestand", "ELBELORLagerplatzbestaende", BestandWhere(herkunft.PlatzHandle));
+                var bestand = _mandant.MainDevice.Lookup.GetDecimal("Bestand", "ELBELORLagerplatzbestaende", BestandWhere(herkunft.PlatzHandle));
                 if (bestand < MengeLager)
                 {
                     var text = string.Format(CultureInfo.InvariantCulture, "Bestand von '{0}' auf Platz {1} reicht nicht ({2} < {3}). Trotzdem buchen?", Artikelnummer, herkunft.PlatzHandle, bestand, MengeLager);
@@ -80,17 +196,17 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             }
             if (nurPruefen) return true;
 
-            var conn = _man.MainDevice.GenericConnection;
+            var conn = _mandant.MainDevice.GenericConnection;
             conn.BeginTransaction();
             try
             {
-                if (abgang) Book(herkunft.PlatzHandle, -1);
-                if (zugang) Book(ziel.PlatzHandle, 1);
-                lagerJob?.EnsureSaved();
-                BuchungsHandle = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
+                if (abgang) BookLager(herkunft.PlatzHandle, -1);
+                if (zugang) BookLager(ziel.PlatzHandle, 1);
+                lagerJob?.SaveJob();
+                BuchungsHandle = _mandant.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _mandant.Id);
                 var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, JobID, Jahr, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, PlatzIDQuelle, PlatzIDZiel, Charge, MengeBasis, MengeLager, Einstandspreis, Referenz) "
                     + "VALUES (@Mandant, @BuchungsID, @JobID, @Jahr, @Bewegungsart, @Bewegungsdatum, @Artikelnummer, @AuspraegungID, @PlatzIDQuelle, @PlatzIDZiel, @Charge, @MengeBasis, @MengeLager, @Einstandspreis, @Referenz)");
-                cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
+                cmd.AppendInParameter("Mandant", typeof(short), _mandant.Id);
                 cmd.AppendInParameter("BuchungsID", typeof(int), BuchungsHandle);
                 cmd.AppendInParameter("JobID", typeof(int), lagerJob?.JobHandle ?? 0);
                 cmd.AppendInParameter("Jahr", typeof(short), MandantenJahr);
@@ -121,21 +237,21 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         private static string Quote(string s) => "'" + (s ?? string.Empty).Replace("'", "''") + "'";
 
         private bool PlatzExists(Lagerplatz platz)
-            => platz != null && platz.PlatzHandle > 0 && _man.MainDevice.Lookup.RowExists("PlatzID", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + platz.PlatzHandle);
+            => platz != null && platz.PlatzHandle > 0 && _mandant.MainDevice.Lookup.RowExists("PlatzID", "ELBELORLagerplaetze", "Mandant = " + _mandant.Id + " AND PlatzID = " + platz.PlatzHandle);
 
         private string BestandWhere(int platzId)
-            => "Mandant = " + _man.Id + " AND PlatzID = " + platzId + " AND Artikelnummer = " + Quote(Artikelnummer) + " AND AuspraegungID = " + AuspraegungsHandle;
+            => "Mandant = " + _mandant.Id + " AND PlatzID = " + platzId + " AND Artikelnummer = " + Quote(Artikelnummer) + " AND AuspraegungID = " + AuspraegungsHandle + " AND ISNULL(Charge, '') = ''";
 
-        private void Book(int platzId, int sign)
+        private void BookLager(int platzId, int sign)
         {
-            var conn = _man.MainDevice.GenericConnection;
-            var lookup = _man.MainDevice.Lookup;
+            var conn = _mandant.MainDevice.GenericConnection;
+            var lookup = _mandant.MainDevice.Lookup;
             var bestandsId = lookup.GetInt32("BestandsID", "ELBELORLagerplatzbestaende", BestandWhere(platzId));
             if (bestandsId == 0)
             {
-                bestandsId = _man.MainDevice.GetTan("ELBELORLagerplatzbestaende", _man.Id);
+                bestandsId = _mandant.MainDevice.GetTan("ELBELORLagerplatzbestaende", _mandant.Id);
                 var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (@Mandant, @BestandsID, @PlatzID, @Artikelnummer, @AuspraegungID, 0)");
-                ins.AppendInParameter("Mandant", typeof(short), _man.Id);
+                ins.AppendInParameter("Mandant", typeof(short), _mandant.Id);
                 ins.AppendInParameter("BestandsID", typeof(int), bestandsId);
                 ins.AppendInParameter("PlatzID", typeof(int), platzId);
                 ins.AppendInParameter("Artikelnummer", typeof(string), Artikelnummer);
@@ -144,20 +260,20 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             }
             var upd = conn.CreateSqlStringCommand("UPDATE ELBELORLagerplatzbestaende SET Bestand = ISNULL(Bestand, 0) + @Menge WHERE Mandant = @Mandant AND BestandsID = @BestandsID");
             upd.AppendInParameter("Menge", typeof(decimal), sign * MengeLager);
-            upd.AppendInParameter("Mandant", typeof(short), _man.Id);
+            upd.AppendInParameter("Mandant", typeof(short), _mandant.Id);
             upd.AppendInParameter("BestandsID", typeof(int), bestandsId);
             upd.ExecuteNonQuery();
 
             if (ChargenPflichtigkeit && ChargenCollection != null)
                 foreach (var ch in ChargenCollection)
                 {
-                    var where = "Mandant = " + _man.Id + " AND BestandsID = " + bestandsId + " AND Charge = " + Quote(ch.Charge);
+                    var where = "Mandant = " + _mandant.Id + " AND BestandsID = " + bestandsId + " AND Charge = " + Quote(ch.Charge);
                     var sql = lookup.RowExists("Charge", "ELBELORLagerplatzbestaendeChargen", where)
                         ? "UPDATE ELBELORLagerplatzbestaendeChargen SET Menge = ISNULL(Menge, 0) + @Menge WHERE Mandant = @Mandant AND BestandsID = @BestandsID AND Charge = @Charge"
                         : "INSERT INTO ELBELORLagerplatzbestaendeChargen (Mandant, BestandsID, Charge, Menge) VALUES (@Mandant, @BestandsID, @Charge, @Menge)";
                     var c = conn.CreateSqlStringCommand(sql);
                     c.AppendInParameter("Menge", typeof(decimal), sign * ch.Menge);
-                    c.AppendInParameter("Mandant", typeof(short), _man.Id);
+                    c.AppendInParameter("Mandant", typeof(short), _mandant.Id);
                     c.AppendInParameter("BestandsID", typeof(int), bestandsId);
                     c.AppendInParameter("Charge", typeof(string), ch.Charge);
                     c.ExecuteNonQuery();
@@ -170,11 +286,34 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                     var c = conn.CreateSqlStringCommand(sign > 0
                         ? "INSERT INTO ELBELORLagerplatzbestaendeSerienNr (Mandant, BestandsID, Seriennummer) VALUES (@Mandant, @BestandsID, @Seriennummer)"
                         : "DELETE FROM ELBELORLagerplatzbestaendeSerienNr WHERE Mandant = @Mandant AND BestandsID = @BestandsID AND Seriennummer = @Seriennummer");
-                    c.AppendInParameter("Mandant", typeof(short), _man.Id);
+                    c.AppendInParameter("Mandant", typeof(short), _mandant.Id);
                     c.AppendInParameter("BestandsID", typeof(int), bestandsId);
                     c.AppendInParameter("Seriennummer", typeof(string), sn.Seriennummer);
                     c.ExecuteNonQuery();
                 }
+        }
+
+        /// <summary>Takes a saved movement back: the stock of its bins is restored and the row deleted.</summary>
+        internal static void Undo(Mandant mandant, int buchungsId)
+        {
+            var conn = mandant.MainDevice.GenericConnection;
+            string artikel = null, charge = null;
+            int auspraegung = 0, quelle = 0, ziel = 0;
+            decimal menge = 0;
+            using (var r = conn.ExecuteReader("SELECT Artikelnummer, AuspraegungID, Charge, PlatzIDQuelle, PlatzIDZiel, MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Mandant = "
+                                              + mandant.Id + " AND BuchungsID = " + buchungsId))
+            {
+                if (!r.Read()) return;
+                artikel = r.GetString("Artikelnummer");
+                auspraegung = r.GetInt32("AuspraegungID");
+                charge = r.GetString("Charge");
+                quelle = r.GetInt32("PlatzIDQuelle");
+                ziel = r.GetInt32("PlatzIDZiel");
+                menge = r.GetDecimal("MengeBasis");
+            }
+            if (quelle != 0) BestandAendern(mandant, quelle, artikel, auspraegung, charge, menge, null);
+            if (ziel != 0) BestandAendern(mandant, ziel, artikel, auspraegung, charge, -menge, null);
+            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + mandant.Id + " AND BuchungsID = " + buchungsId);
         }
     }
 }

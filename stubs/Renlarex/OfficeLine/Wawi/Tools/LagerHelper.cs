@@ -1,12 +1,17 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.Tools.LagerHelper: lookups on storage bins.
+// Stand-in for the Renlarex host: stock helpers (Renlarex.OfficeLine.Wawi.Tools.LagerHelper; 011 names it so, 188 imports both
+// Wawi.Tools and Wawi.LagerEngine).
+using System;
 using Renlarex.OfficeLine.Engine;
 
 namespace Renlarex.OfficeLine.Wawi.Tools
 {
     public static class LagerHelper
     {
-        /// <summary>The storage location (Lagerkennung) of bin <paramref name="platzId"/>; empty when unknown.</summary>
-        public static string GetLagerkennung(Mandant man, int platzId)
-            => man.MainDevice.Lookup.GetString("Lagerkennung", "ELBELORLagerplaetze", "Mandant = " + man.Id + " AND PlatzID = " + platzId);
+        /// <summary>The short name of a bin (ELBELORLagerplaetze.Kurzbezeichnung); "*" for bin 0 or an unknown bin.</summary>
+        public static string GetLagerkennung(Mandant mandant, int platzHandle)
+        {
+            var name = mandant.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + mandant.Id + " AND PlatzID = " + platzHandle, string.Empty);
+            return string.IsNullOrEmpty(name) ? "*" : name;
+        }
     }
 }
