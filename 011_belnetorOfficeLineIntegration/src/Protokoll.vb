@@ -225,6 +225,7 @@ Public Class ProtokollDataProvider
             With CType(man.MainDevice, Renlarex.OfficeLine.Data.GenericDevice).GenericConnection.CreateSqlStringCommand(sb.ToString)
                 If Not item.Saved Then .AppendInParameter("ID", GetType(Integer), item.Id)
                 .AppendInParameter("Mandant", GetType(Int16), CType(man, MandantBase).Id)
+                .AppendInParameter("ConnID", GetType(Int32), item.connId)
                 .AppendInParameter("ProtokollTyp", GetType(Int16), item.ProtokollTyp)
                 .AppendInParameter("BelegID", GetType(Int32), item.BelegId)
                 .AppendInParameter("Belegnummer", GetType(String), item.Belegnummer)
