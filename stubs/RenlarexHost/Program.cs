@@ -275,7 +275,13 @@ namespace RenlarexHost
             for (int i = 0; i < Math.Min(own.Count, values.Count); i++)
             {
                 if (own[i].ParameterType == typeof(string)) continue;
-                try { Convert(values[i], own[i].ParameterType); score++; } catch (Exception) { score--; }
+                try
+                {
+                    var v = Convert(values[i], own[i].ParameterType);
+                    var pt = own[i].ParameterType.IsByRef ? own[i].ParameterType.GetElementType() : own[i].ParameterType;
+                    score += v == null || pt.IsInstanceOfType(v) || !values[i].StartsWith("$", StringComparison.Ordinal) ? 1 : -100;
+                }
+                catch (Exception) { score--; }
             }
             return score;
         }
