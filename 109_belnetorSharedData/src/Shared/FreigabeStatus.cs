@@ -11,6 +11,7 @@ namespace belnetor.Shared
         Unset = Unbekannt,
         Gesperrt = 1,
         Unbeprobt = 2,
+        Inspektion = Unbeprobt,
         Freigegeben = 3,
         Frei = Freigegeben,
         Sonderfreigabe = 4,
