@@ -1,5 +1,4 @@
 using belnetor.Shared.Data;
-using belnetor.Shared.UDF;
 using System.Collections.Generic;
 using System.Data;
 
@@ -13,13 +12,13 @@ namespace belnetor.RENROZO.Chargen
     {
         public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem)
         {
-            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<ChargeItem>());
+            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<belnetor.Shared.Data.ChargeItem>());
         }
 
-        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, ChargeItem chargeItem, List<ChargeItem> cacheChargenGenerated)
+        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, ChargeItem chargeItem, List<belnetor.Shared.Data.ChargeItem> cacheChargenGenerated)
         {
 
-            if (cacheChargenGenerated == null) cacheChargenGenerated = new List<ChargeItem>();
+            if (cacheChargenGenerated == null) cacheChargenGenerated = new List<belnetor.Shared.Data.ChargeItem>();
              
             string chPraefix = "LJ";
 

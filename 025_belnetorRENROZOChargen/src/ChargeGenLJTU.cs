@@ -12,11 +12,11 @@ namespace belnetor.RENROZO.Chargen
     {
         public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem)
         {
-            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<ChargeItem>());
+            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<belnetor.Shared.Data.ChargeItem>());
         }
-        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem, List<ChargeItem> cacheChargenGenerated)
+        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem, List<belnetor.Shared.Data.ChargeItem> cacheChargenGenerated)
         {
-            if (cacheChargenGenerated == null) cacheChargenGenerated = new List<ChargeItem>();
+            if (cacheChargenGenerated == null) cacheChargenGenerated = new List<belnetor.Shared.Data.ChargeItem>();
             // A null machine number throws here.
             string maschienenNrPadded = chargeItem.MaschinenNr.PadLeft(2, '0');
             string year = chargeItem.ErstelltDatum.GetValueOrDefault().Year.ToString().Substring(3);

@@ -1,8 +1,6 @@
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using belnetor.Sage100.Integration;
-using belnetor.Shared.UDF;
-using belnetor.Shared.UDF.Factories;
 using NCalc;
 using System;
 using System.Collections.Generic;
@@ -27,14 +25,14 @@ namespace belnetor.RENROZO.Chargen
         /// Batch numbers already handed out in the current run, so {Zaehler} can skip numbers not
         /// yet saved to the database.
         /// </summary>
-        private List<ChargeItem> _cacheChargenGenerated = new List<ChargeItem>();
+        private List<belnetor.Shared.Data.ChargeItem> _cacheChargenGenerated = new List<belnetor.Shared.Data.ChargeItem>();
 
         public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikelItem, ChargeItem chargeItem)
         {
-            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<ChargeItem>());
+            return Generate(conn, transaction, manId, artikelItem, chargeItem, new List<belnetor.Shared.Data.ChargeItem>());
         }
 
-        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, ChargeItem chargeItem, List<ChargeItem> cacheChargenGenerated)
+        public ChargeItem Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, ChargeItem chargeItem, List<belnetor.Shared.Data.ChargeItem> cacheChargenGenerated)
         {
             // A null list keeps the list from an earlier call on this instance, so numbers from
             // that call still count as taken.

@@ -1,6 +1,5 @@
 using belnetor.Shared;
 using belnetor.Shared.Data;
-using belnetor.Shared.UDF;
 using System;
 using System.Data;
 

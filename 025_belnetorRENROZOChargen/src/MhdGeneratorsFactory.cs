@@ -1,7 +1,6 @@
 using belnetor.RENROZO.Chargen.Properties;
 using belnetor.Shared;
 using belnetor.Shared.Data;
-using belnetor.Shared.UDF;
 using System;
 using System.Data;
 
@@ -18,7 +17,7 @@ namespace belnetor.RENROZO.Chargen
         {
             // A temporary batch item is created only to carry the variant and creation date for
             // the generators.
-            var charge = ChargeData.Create(conn, trans, artikel.Mandant, artikel.Artikelnummer, auspraegungId, chargennummer: null, erstelltDatum: erstelltDatum);
+            var charge = ChargeData.Create(conn, trans, artikel.Mandant, artikel.Artikelnummer, auspraegungId, charge: null, verfallsdatum: null, erstelltDatum: erstelltDatum);
             return GenerateMhd(conn, trans, artikel, charge);
         }
 

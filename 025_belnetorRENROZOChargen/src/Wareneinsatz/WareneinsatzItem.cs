@@ -1,5 +1,6 @@
 using System;
 using belnetor.Shared.Data;
+using belnetor.Data;
 
 namespace belnetor.RENROZO.Chargen.Wareneinsatz
 {

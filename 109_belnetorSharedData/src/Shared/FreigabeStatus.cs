@@ -9,12 +9,19 @@ namespace belnetor.Shared
         Unbekannt = 0,
         Unknown = Unbekannt,
         Unset = Unbekannt,
+        Offen = Unbekannt,
+        kNichtGeprueft = Unbekannt,
         Gesperrt = 1,
+        kGesperrt = Gesperrt,
         Unbeprobt = 2,
         Inspektion = Unbeprobt,
+        kWarte_auf_Freigabe = Unbeprobt,
         Freigegeben = 3,
         Frei = Freigegeben,
+        kFreigegeben = Freigegeben,
         Sonderfreigabe = 4,
+        Sonderfreigegeben = Sonderfreigabe,
+        kSonderfreigabe = Sonderfreigabe,
         Warned = 5
     }
 
