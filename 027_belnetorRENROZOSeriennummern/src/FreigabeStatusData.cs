@@ -1,4 +1,3 @@
-using belnetor.RENROZO.Seriennummern.RestModels;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using Dapper;

@@ -1,6 +1,7 @@
 using belnetor.Sage100.Integration;
 using belnetor.Shared;
 using belnetor.Shared.Data;
+using belnetor.Extensions.Data;
 
 using Dapper;
 

@@ -15,18 +15,18 @@ namespace belnetor.RENROZO.Seriennummern
         /// </summary>
         public IEnumerable<SeriennummerItem> Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, SeriennummerItem seriennummer, int anzahlSeriennummern)
         {
-            return Generate(conn, transaction, manId, artikel, seriennummer, anzahlSeriennummern, new List<SeriennummerItem>());
+            return Generate(conn, transaction, manId, artikel, seriennummer, anzahlSeriennummern, new List<belnetor.Shared.Data.SeriennummerItem>());
         }
 
         /// <summary>
         /// Generates fortlaufende seriennummers.
         /// </summary>
-        public IEnumerable<SeriennummerItem> Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, SeriennummerItem seriennummer, int anzahlSeriennummern, List<SeriennummerItem> cacheSeriennummernGenerated)
+        public IEnumerable<SeriennummerItem> Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, SeriennummerItem seriennummer, int anzahlSeriennummern, List<belnetor.Shared.Data.SeriennummerItem> cacheSeriennummernGenerated)
 		{
             // Zero is treated as one. Because of the do-while, a negative count still yields one
             // number.
             if(anzahlSeriennummern == 0) anzahlSeriennummern = 1;
-            if (cacheSeriennummernGenerated == null) cacheSeriennummernGenerated = new List<SeriennummerItem>();
+            if (cacheSeriennummernGenerated == null) cacheSeriennummernGenerated = new List<belnetor.Shared.Data.SeriennummerItem>();
 
             
             // This counter name differs from the Seriennummer_LFD_ names of the placeholder

@@ -1,6 +1,3 @@
-using belnetor.RENROZO.AppointedDate;
-using belnetor.RENROZO.Seriennummern.RestModels;
-using belnetor.RENROZO.Seriennummern.Services;
 using belnetor.Sage100.Integration;
 using belnetor.Shared;
 using belnetor.Shared.Data;
@@ -22,22 +19,22 @@ namespace belnetor.RENROZO.Seriennummern
 		/// points it at the caller's list on every call, so the instance keeps that reference
 		/// between calls.
 		/// </summary>
-		private List<SeriennummerItem> _cacheSeriennummernGenerated = new List<SeriennummerItem>();
+		private List<belnetor.Shared.Data.SeriennummerItem> _cacheSeriennummernGenerated = new List<belnetor.Shared.Data.SeriennummerItem>();
 
 		public IEnumerable<SeriennummerItem> Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, SeriennummerItem seriennummer, int anzahlSeriennummern)
 		{
-			return Generate(conn, transaction, manId, artikel, seriennummer, anzahlSeriennummern, new List<SeriennummerItem>());
+			return Generate(conn, transaction, manId, artikel, seriennummer, anzahlSeriennummern, new List<belnetor.Shared.Data.SeriennummerItem>());
 		}
 
 		/// <summary>
 		/// Generates seriennummers from the placeholder mask.
 		/// </summary>
-		public IEnumerable<SeriennummerItem> Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, SeriennummerItem seriennummer, int anzahlSeriennummern, List<SeriennummerItem> cacheSeriennummernGenerated)
+		public IEnumerable<SeriennummerItem> Generate(IDbConnection conn, IDbTransaction transaction, short manId, ArtikelItem artikel, SeriennummerItem seriennummer, int anzahlSeriennummern, List<belnetor.Shared.Data.SeriennummerItem> cacheSeriennummernGenerated)
 		{
             // Zero is treated as one number. A negative count skips the loop and returns an empty
             // list.
             if (anzahlSeriennummern == 0) anzahlSeriennummern = 1;
-            if (cacheSeriennummernGenerated == null) cacheSeriennummernGenerated = new List<SeriennummerItem>();
+            if (cacheSeriennummernGenerated == null) cacheSeriennummernGenerated = new List<belnetor.Shared.Data.SeriennummerItem>();
 
             if (cacheSeriennummernGenerated != null) _cacheSeriennummernGenerated = cacheSeriennummernGenerated;
 			var result = new List<SeriennummerItem>();
