@@ -58,6 +58,16 @@ namespace belnetor.Shared.Data
             }
             return true;
         }
+
+        public bool IsIdentical(UserDefinedFieldsCollection userFields, bool ignoreEmptyStrings, bool ignoreDateTimeTicks)
+        {
+            foreach (var udf in this)
+            {
+                if (!userFields.Contains(udf.Field)) return false;
+                if (!udf.IsIdentical(userFields[udf.Field], ignoreEmptyStrings, ignoreDateTimeTicks)) return false;
+            }
+            return true;
+        }
     }
 
     /// <summary>

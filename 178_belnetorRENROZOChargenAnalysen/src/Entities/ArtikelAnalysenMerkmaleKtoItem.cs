@@ -1,4 +1,3 @@
-using belnetor.RENROZO.Analysen;
 using belnetor.RENROZO.Chargen;
 using belnetor.Shared.Data;
 

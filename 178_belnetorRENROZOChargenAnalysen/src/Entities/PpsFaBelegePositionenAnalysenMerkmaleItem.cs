@@ -1,4 +1,3 @@
-using belnetor.RENROZO.Analysen;
 using belnetor.Shared.Data;
 
 namespace belnetor.RENROZO.ChargenAnalysen.Entities

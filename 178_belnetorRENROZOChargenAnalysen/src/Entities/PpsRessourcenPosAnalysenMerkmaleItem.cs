@@ -1,5 +1,4 @@
 using System;
-using belnetor.RENROZO.Analysen;
 using belnetor.Shared.Data;
 
 namespace belnetor.RENROZO.ChargenAnalysen.Entities
