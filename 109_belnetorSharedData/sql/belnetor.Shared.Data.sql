@@ -20,7 +20,16 @@ CREATE TABLE abaSeriennummernFreigabeStatusTracking (
     Seriennummer varchar(255) NULL,
     FreigabeStatusNeu smallint NULL,
     StatusDatum datetime NULL,
-    FreigabeStatus smallint NULL
+    FreigabeStatus smallint NULL,
+    Kommentar varchar(255) NULL,
+    MitPaletten smallint NULL,
+    NurPalettenInBestand smallint NULL,
+    Rekursiv smallint NULL,
+    StatusBenutzer varchar(255) NULL,
+    Benutzer varchar(255) NULL,
+    Grund int NULL,
+    GrundBezeichnung varchar(255) NULL,
+    Massnahme varchar(255) NULL
 )
 GO
 CREATE TABLE abaDruckJob (

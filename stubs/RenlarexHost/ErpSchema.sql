@@ -1051,3 +1051,64 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 024, 025, 027 (RENROZO batches and serial numbers): batch TANs, special releases, feedback batches/serials, release tracking columns
+GO
+CREATE TABLE dalnoViaTan (
+    Mandant smallint NOT NULL,
+    [Key] varchar(255) NOT NULL,
+    Tan int NOT NULL,
+    PRIMARY KEY (Mandant, [Key])
+)
+GO
+CREATE TABLE dalnoViaSonderfreigaben (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Sonderfreigabe int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    FreigabeBearbeiter varchar(255) NULL,
+    FreigabeDatum datetime NULL,
+    Aktiv smallint NULL,
+    StatusDatum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, Charge, Sonderfreigabe)
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenChargen (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Menge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, RueckmeldungID, Charge)
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenSerienNr (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    PRIMARY KEY (Mandant, RueckmeldungID, Seriennummer)
+)
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumZeitStart datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Meldung varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Kommentar varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD MitPaletten smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD NurPalettenInBestand smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Rekursiv smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD StatusBenutzer varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Benutzer varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Grund int NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD GrundBezeichnung varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Massnahme varchar(255) NULL
+GO

@@ -177,6 +177,12 @@ namespace RenlarexHost
         /// open company's; the others take the command-line arguments in order.</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
+            invokeMandant = man;
+            return (int)InvokeCore(man, args, false);
+        }
+
+        private static object InvokeCore(Mandant man, List<string> args, bool nested)
+        {
             int dot = args[0].LastIndexOf('.');
             var typeName = args[0].Substring(0, dot);
             var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
@@ -186,6 +192,7 @@ namespace RenlarexHost
             var prop = type.GetProperty(args[0].Substring(dot + 1), BindingFlags.Public | BindingFlags.Static);
             if (prop != null && values.Count == 0)
             {
+                if (nested) return prop.GetValue(null);
                 Console.WriteLine(args[0] + " = " + Show(prop.GetValue(null)));
                 return 0;
             }
@@ -197,15 +204,33 @@ namespace RenlarexHost
                 int required = own.Count(p => !p.IsOptional);
                 if (values.Count < required || (values.Count > own.Count && !hasParams)) continue;
                 int next = 0;
-                var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                object[] call;
+                try
+                {
+                    call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
+                }
+                catch (FormatException) { continue; } // an overload whose parameter types the arguments do not fit
                 var result = m.Invoke(null, call);
+                if (nested) return result;
                 Console.WriteLine(args[0] + " = " + Show(result));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
             throw new ArgumentException("no static method " + args[0] + " taking " + values.Count + " argument(s)");
+        }
+
+        private static Mandant invokeMandant;
+
+        // An argument "=Namespace.Type.Method(a,b)" is the result of that static call (host parameters filled as above).
+        private static object InvokeNested(string call)
+        {
+            int open = call.IndexOf('(');
+            var inner = call.Substring(open + 1, call.Length - open - 2);
+            var parts = new List<string> { call.Substring(0, open) };
+            if (inner.Length > 0) parts.AddRange(inner.Split(','));
+            return InvokeCore(invokeMandant, parts, true);
         }
 
         private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
@@ -225,6 +250,17 @@ namespace RenlarexHost
         private static object Convert(string s, Type t)
         {
             if (t == typeof(string)) return s;
+            if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
+            var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0] : null;
+            if (element != null)
+            {
+                // a list: a,b,c (array, List<T>, HashSet<T>)
+                var items = s.Length == 0 ? new string[0] : s.Split(',');
+                var list = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(element));
+                foreach (var item in items) list.Add(Convert(item, element));
+                if (t.IsArray) { var a = Array.CreateInstance(element, list.Count); list.CopyTo(a, 0); return a; }
+                return t.IsAssignableFrom(list.GetType()) ? list : Activator.CreateInstance(t, list);
+            }
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
             if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
