@@ -104,3 +104,61 @@ CREATE TABLE abaWareneinsatzChargenHierarchieOut (
     MitAufloesenWareneinsatz smallint NULL
 )
 GO
+-- Analysis characteristics (AnalyseMerkmalData) and their article assignment (ArtikelAnalyseMerkmalData)
+GO
+CREATE TABLE abaAnalysenMerkmale (
+    Mandant smallint NOT NULL,
+    MerkmalID int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    MerkmalGruppe int NULL,
+    Testmethode varchar(255) NULL,
+    Aktiv smallint NULL,
+    Nks smallint NULL,
+    Type smallint NULL,
+    Size int NULL,
+    ComboBoxMode smallint NULL,
+    ComboBoxSource varchar(255) NULL,
+    ComboBoxLimitToList smallint NULL,
+    Nullable smallint NULL,
+    AnzeigeIndex int NULL,
+    MitProbenPalette smallint NULL,
+    MitProbenQuelle smallint NULL,
+    IstBewertungRelativ smallint NULL,
+    MDE smallint NULL,
+    MitBelegdruck smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, MerkmalID)
+)
+GO
+CREATE TABLE abaArtikelAnalysenMerkmale (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    MerkmalID int NOT NULL,
+    Testmethode varchar(255) NULL,
+    AnalyseIntervall smallint NULL,
+    AnalyseIntervallCounter smallint NULL,
+    SollwertNum decimal(21,8) NULL,
+    ToleranzAbsolutMinNum decimal(21,8) NULL,
+    ToleranzAbsolutMaxNum decimal(21,8) NULL,
+    SollwertText varchar(255) NULL,
+    ToleranzAbsolutMinText varchar(255) NULL,
+    ToleranzAbsolutMaxText varchar(255) NULL,
+    SollwertDate datetime NULL,
+    ToleranzAbsolutMinDate datetime NULL,
+    ToleranzAbsolutMaxDate datetime NULL,
+    Vererbbar smallint NULL,
+    MDE smallint NULL,
+    MitBelegdruck smallint NULL,
+    AuspraegungID int NOT NULL,
+    ArtMerkmal varchar(255) NULL,
+    Sollwert varchar(255) NULL,
+    ToleranzAbsolutMin varchar(255) NULL,
+    ToleranzAbsolutMax varchar(255) NULL,
+    AnalyseIntervallModus smallint NULL,
+    PflichtwertModus smallint NULL,
+    AnzeigeIndex smallint NULL,
+    Aktiv smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, MerkmalID)
+)
+GO

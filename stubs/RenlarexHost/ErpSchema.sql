@@ -1112,3 +1112,48 @@ ALTER TABLE dalnoViaFreigabeStatusTracking ADD GrundBezeichnung varchar(255) NUL
 GO
 ALTER TABLE dalnoViaFreigabeStatusTracking ADD Massnahme varchar(255) NULL
 GO
+-- 025: batch analyses
+GO
+CREATE TABLE dalnoViaAnalysen (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Charge varchar(255) NULL,
+    AnalysenReferenz varchar(255) NULL,
+    AnalysenReferenzBezeichnung varchar(255) NULL,
+    MerkmalID int NULL,
+    Bezeichnung varchar(255) NULL,
+    MerkmalGruppe int NULL,
+    Testmethode varchar(255) NULL,
+    Bemerkungen varchar(255) NULL,
+    Bearbeiter varchar(255) NULL,
+    Datum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    StatusDatum datetime NULL,
+    AnalysenID int NOT NULL,
+    ProbenPalette varchar(255) NULL,
+    ProbenQuelle varchar(255) NULL,
+    IstwertNum decimal(21,8) NULL,
+    SollwertNum decimal(21,8) NULL,
+    ToleranzAbsolutMinNum decimal(21,8) NULL,
+    ToleranzAbsolutMaxNum decimal(21,8) NULL,
+    IstwertText varchar(255) NULL,
+    SollwertText varchar(255) NULL,
+    ToleranzAbsolutMinText varchar(255) NULL,
+    ToleranzAbsolutMaxText varchar(255) NULL,
+    IstwertDate datetime NULL,
+    SollwertDate datetime NULL,
+    ToleranzAbsolutMinDate datetime NULL,
+    ToleranzAbsolutMaxDate datetime NULL,
+    Bewertung decimal(21,8) NULL,
+    WiederholungsID int NULL,
+    WiederholungsTyp varchar(255) NULL,
+    UrsprungsAnalysenID int NULL,
+    UrsprungsAnalysenText varchar(255) NULL,
+    ReferenceAnalysenID int NULL,
+    IstwertOperator varchar(255) NULL,
+    IstAusserToleranz smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, AnalysenID)
+)
+GO

@@ -211,7 +211,7 @@ namespace RenlarexHost
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
                 }
-                catch (FormatException) { continue; } // an overload whose parameter types the arguments do not fit
+                catch (Exception e) when (e is FormatException || e is InvalidCastException) { continue; } // an overload whose parameter types the arguments do not fit
                 var result = m.Invoke(null, call);
                 if (nested) return result;
                 Console.WriteLine(args[0] + " = " + Show(result));

@@ -29,10 +29,12 @@ namespace SqlServerStandIn
         private static readonly Regex Dbts = new Regex(@"@@DBTS\b", Opt);
         private static readonly Regex ConvertCall = new Regex(@"\bCONVERT\s*\(", Opt);
         private static readonly Regex CastCall = new Regex(@"\bCAST\s*\(", Opt);
+        private static readonly Regex DecimalType = new Regex(@"^\s*(?:DECIMAL|NUMERIC|FLOAT|REAL|MONEY|SMALLMONEY)\b", Opt);
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
+        private static readonly Regex DeleteWithoutFrom = new Regex(@"(^|;)(\s*)DELETE\s+(?!FROM\b)(\[?\w+\]?)(?=\s+WHERE\b|\s*;|\s*$)", Opt);
         private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
         private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
         private static readonly Regex CharType = new Regex(@"\b(N?VARCHAR|N?CHAR|N?TEXT)\b(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt);
@@ -56,6 +58,7 @@ namespace SqlServerStandIn
             code = ConcatAfterLiteral.Replace(code, m => Mark + m.Groups[1].Value + Mark + " ||");
             code = ConcatBeforeLiteral.Replace(code, m => "|| " + Mark + m.Groups[1].Value + Mark);
             code = Truncate.Replace(code, "DELETE FROM");
+            code = DeleteWithoutFrom.Replace(code, "$1$2DELETE FROM $3");
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
@@ -63,7 +66,7 @@ namespace SqlServerStandIn
             code = RewriteConvert(code);
             code = RewriteCast(code);
             code = MoveTop(code);
-            code = RewriteUpdateFrom(code);
+            code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             if (CreateTable.IsMatch(code))
             {
                 code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");
@@ -242,6 +245,13 @@ namespace SqlServerStandIn
                 var args = SplitArgs(code, m.Index + m.Length, out int end);
                 var inner = args.Count == 1 ? args[0] : null;
                 int asPos = inner == null ? -1 : LastTopLevelAs(inner);
+                if (asPos >= 0 && DecimalType.IsMatch(inner.Substring(asPos + 2)))
+                {
+                    // SQL Server divides decimals exactly; SQLite's NUMERIC keeps 100 an integer (100 / 30 = 3)
+                    code = code.Substring(0, m.Index) + "CAST(" + inner.Substring(0, asPos) + "AS REAL)" + code.Substring(end + 1);
+                    from = m.Index + 5;
+                    continue;
+                }
                 if (asPos < 0 || !DateType.IsMatch(inner.Substring(asPos + 2))) { from = m.Index + m.Length; continue; }
                 var repl = "TSQL_CONVERT('" + inner.Substring(asPos + 2).Trim().ToLowerInvariant() + "', " + inner.Substring(0, asPos) + ", NULL)";
                 code = code.Substring(0, m.Index) + repl + code.Substring(end + 1);

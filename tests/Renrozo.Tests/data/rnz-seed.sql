@@ -94,3 +94,14 @@ GO
 INSERT INTO abaDruckChargenSerienNr (Mandant, Artikelnummer, AuspraegungID, ChargeSerienNr, Kennzeichen, Drucker, Bericht, AnzahlEtiketten, DruckMitVorschau, IstGedruckt)
 VALUES (1, 'S-400', 0, 'SN100001', 'S', 'Etikett-01', 'Seriennummernetikett', 1, 0, -1)
 GO
+-- Analysis characteristics pH (numeric, 1 decimal) and fat content; K-100 is checked for both (targets 5.2 ± 0.2 and 45 %).
+INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, MerkmalGruppe, Testmethode, Aktiv, Nks, Type) VALUES (1, 1, 'pH-Wert', 1, 'Elektrode', -1, 1, 7)
+GO
+INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, MerkmalGruppe, Testmethode, Aktiv, Nks, Type) VALUES (1, 2, 'Fett i. Tr.', 1, 'Gerber', -1, 0, 7)
+GO
+INSERT INTO abaArtikelAnalysenMerkmale (Mandant, Artikelnummer, AuspraegungID, MerkmalID, Testmethode, SollwertNum, ToleranzAbsolutMinNum, ToleranzAbsolutMaxNum, Aktiv, MitBelegdruck)
+VALUES (1, 'K-100', 0, 1, 'Elektrode', 5.2, 5.0, 5.4, -1, 0)
+GO
+INSERT INTO abaArtikelAnalysenMerkmale (Mandant, Artikelnummer, AuspraegungID, MerkmalID, Testmethode, SollwertNum, Aktiv, MitBelegdruck)
+VALUES (1, 'K-100', 0, 2, 'Gerber', 45, -1, 0)
+GO
