@@ -139,8 +139,9 @@ namespace belnetor.Shared.Data
             return sql;
         }
 
-        public static string GetSqlInsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false) where T : new()
+        public static string GetSqlInsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false) where T : new()
         {
+            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Insert");
@@ -183,8 +184,9 @@ namespace belnetor.Shared.Data
 
             return sql;
         }
-        public static string GetSqlUpdateString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false) where T : new()
+        public static string GetSqlUpdateString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false) where T : new()
         {
+            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Update");
@@ -347,8 +349,9 @@ namespace belnetor.Shared.Data
 
             return querySql;
         }
-        public static string GetSqlUpsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false) where T : new()
+        public static string GetSqlUpsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false) where T : new()
         {
+            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Upsert");
@@ -366,6 +369,16 @@ namespace belnetor.Shared.Data
             {
                 return GetSqlUpsertString(entity, tableName, clause, addProperties, ignoreProperties, cache);
             }
+        }
+
+        /// <summary>
+        /// The identity column (set by the database) and, with ignoreRowVersion, the rowversion column
+        /// Timestamp are left out of the statement like the ignored properties.
+        /// </summary>
+        private static string IgnoreWith(string ignoreProperties, string identityColumn, bool ignoreRowVersion)
+        {
+            var names = new[] { ignoreProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null }.Where(n => !string.IsNullOrWhiteSpace(n)).ToArray();
+            return names.Length == 0 ? null : string.Join(",", names);
         }
 
         #region DapperDynamicParameters 
