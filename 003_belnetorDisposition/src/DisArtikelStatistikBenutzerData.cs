@@ -1,9 +1,5 @@
-using belnetor.Disposition.Reports;
 using belnetor.Shared.Data;
-using belnetor.Shared.Enums;
 using belnetor.Shared.FromSage;
-using belnetor.Shared.Logging;
-using belnetor.Shared.Protein.Web;
 using Dapper;
 using FastMember;
 using System;

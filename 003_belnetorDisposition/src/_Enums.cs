@@ -41,7 +41,11 @@ namespace belnetor.Disposition
         /// <summary>
         /// Benutzerdefinierten WBZ berücksichtigen
         /// </summary>
-        BenutzerDefWbz = 2
+        BenutzerDefWbz = 2,
+        /// <summary>
+        /// WBZ nach Verfügbarkeit (bit property set: -1)
+        /// </summary>
+        WBZNachVerfuegbarkeit = -1
     }
 
 

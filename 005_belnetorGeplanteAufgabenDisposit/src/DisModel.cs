@@ -2,6 +2,7 @@ using belnetor.Disposition;
 using belnetor.GeplanteAufgaben.Extensibility;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.Core.MultiUser;
+using Semaphore = Renlarex.Core.MultiUser.Semaphore;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;

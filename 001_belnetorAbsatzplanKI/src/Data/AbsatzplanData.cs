@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Data;
 using Dapper;
-using belnetor.Sage100.Integration.Common;
 
 namespace belnetor.AbsatzplanKI.Data
 {

@@ -1,5 +1,5 @@
 using belnetor.AbsatzplanKI.Entities;
-using abaEnum;
+using static belnetor.AbsatzplanKI.abaEnum;
 
 using belnetor.Sage100.Integration.Logging;
 

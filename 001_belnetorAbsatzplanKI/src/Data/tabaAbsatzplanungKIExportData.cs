@@ -19,7 +19,7 @@ namespace belnetor.AbsatzplanKI.Data
         public const string TableExport = "tabaAbsatzplanungKIExport";
         public const string TableFieldsExport = "Mandant, ConnId, Artikelnummer, AuspraegungId";
 
-        private static readonly string InsertStatementExport = SqlBuilder.GetSqlInsertString(new tabaAbsatzplanungKIExportItem(), tableName: TableExport, fields: TableFieldsExport);
+        private static readonly string InsertStatementExport = SqlBuilder.GetSqlInsertString(new tabaAbsatzplanungKIExportItem(), tableName: TableExport, addProperties: TableFieldsExport);
 
         /// <summary>
         /// Replaces this workstation's selection. If the caller passes no transaction, one is
