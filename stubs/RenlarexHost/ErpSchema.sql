@@ -1051,3 +1051,19 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 003 belnetor.Disposition, 001 belnetor.AbsatzplanKI, 005 (disposition task)
+GO
+CREATE TABLE ELBELORDispoArtikel (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    BelPosID int NOT NULL,
+    VorPosID int NULL,
+    Type smallint NOT NULL,
+    Liefertermin datetime NULL,
+    Lieferwoche int NULL,
+    Menge decimal(19,6) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, BelPosID, Type)
+)
+GO
