@@ -42,6 +42,7 @@ namespace belnetor.Mde
     {
         None = -1,
         Standard = 0,
+        Default = Standard,
         Archiv = 1,
         Historie = 2
     }

@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using belnetor.Shared.Data;
-using belnetor.Shared.Data.Entity;
 using Dapper;
 
 namespace belnetor.Mde

@@ -342,7 +342,7 @@ namespace belnetor.Mde
 		/// <param name="conn">Datenbank Verbindung.</param>
 		/// <param name="trans">Ist die Datenbank Verbindung in einer Transaktion, dann diesen hier übergeben.</param>
 		/// <param name="mdeBelegKennzeichen">Der gewünschte mdeBelegKennzeichen</param>
-		public static MdeBelegart Get(IDbConnection conn, IDbTransaction trans, string mdeBelegKennzeichen, bool cache, string table = "abaMdeBelegarten")
+		public static MdeBelegart Get(IDbConnection conn, IDbTransaction trans, string mdeBelegKennzeichen, bool cache = true, string table = "abaMdeBelegarten")
 		{
 			if (!string.IsNullOrWhiteSpace(table))
 				_table = table;

@@ -111,6 +111,12 @@ namespace belnetor.Shared.Data
         /// </summary>
         private static SqlBuilderCache _cache = new SqlBuilderCache();
 
+        private static string IgnoreList(params string[] lists)
+        {
+            var names = lists.Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
+            return names.Length == 0 ? null : string.Join(", ", names);
+        }
+
         public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false)
         {
             if (cache)
@@ -139,8 +145,15 @@ namespace belnetor.Shared.Data
             return sql;
         }
 
-        public static string GetSqlInsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false) where T : new()
+        /// <summary>
+        /// identityColumn, skipProperties and exceptColumns (the names the MDE code uses) are left out of
+        /// the columns like ignoreProperties; the statement is the same with or without a transaction
+        /// (useTransaction) and an insert has no comparisons (equalsOperators).
+        /// </summary>
+        public static string GetSqlInsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false,
+            string identityColumn = null, bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true) where T : new()
         {
+            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, skipProperties, exceptColumns);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Insert");
@@ -183,8 +196,10 @@ namespace belnetor.Shared.Data
 
             return sql;
         }
-        public static string GetSqlUpdateString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false) where T : new()
+        public static string GetSqlUpdateString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false,
+            string identityColumn = null, bool useTransaction = false) where T : new()
         {
+            ignoreProperties = IgnoreList(ignoreProperties, identityColumn);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Update");
@@ -347,8 +362,13 @@ namespace belnetor.Shared.Data
 
             return querySql;
         }
-        public static string GetSqlUpsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false) where T : new()
+        /// <summary>
+        /// userDefined false leaves the user-defined fields out; skipProperties as ignoreProperties.
+        /// </summary>
+        public static string GetSqlUpsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false,
+            bool userDefined = true, bool useTransaction = false, string skipProperties = null) where T : new()
         {
+            ignoreProperties = IgnoreList(ignoreProperties, skipProperties);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Upsert");
@@ -357,7 +377,7 @@ namespace belnetor.Shared.Data
             }
 
             var entity = new T();
-            if (entity is UserDefinedFieldEntityBase ude)
+            if (entity is UserDefinedFieldEntityBase ude && userDefined)
             {
                 ude.UserDefinedFields = UserDefinedFieldsProvider.GetUserDefinedFields(conn, trans, ude.UserDefinedFieldsClassName);
                 return GetSqlUpsertString(ude, tableName, clause, addProperties, ignoreProperties, cache);

@@ -24,6 +24,7 @@ namespace belnetor.Shared.FromSage
         VpMenge = Verpackungsmenge,
         Verpackungseinheit = Verpackungsmenge,
         Verpackungsmengeneinheit = Verpackungsmenge,
+        Verpackungseinheitmengeneinheit = Verpackungsmenge,
         Lagermenge = 3,
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,

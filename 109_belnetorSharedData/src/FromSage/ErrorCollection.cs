@@ -1,4 +1,6 @@
+using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace belnetor.Shared.FromSage
 {
@@ -16,5 +18,10 @@ namespace belnetor.Shared.FromSage
 
     public class ErrorCollection : List<ErrorItem>
     {
+        public int CountErrors => this.Count(e => !e.IsWarning);
+        public int CountWarnings => this.Count(e => e.IsWarning);
+
+        public string GetErrorsDescriptionSummary() => string.Join(Environment.NewLine, this.Where(e => !e.IsWarning).Select(e => e.Desctioption));
+        public string GetWarningsDescriptionSummary() => string.Join(Environment.NewLine, this.Where(e => e.IsWarning).Select(e => e.Desctioption));
     }
 }
