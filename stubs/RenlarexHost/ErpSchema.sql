@@ -1051,3 +1051,12 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 010 (belnetor.Mde)
+CREATE TABLE USysSetup (
+    Tree varchar(255) NOT NULL,
+    Token varchar(255) NOT NULL,
+    Property varchar(255) NOT NULL,
+    [Value] varchar(max) NULL,
+    PRIMARY KEY (Tree, Token, Property)
+)
+GO

@@ -197,9 +197,17 @@ namespace RenlarexHost
                 int required = own.Count(p => !p.IsOptional);
                 if (values.Count < required || (values.Count > own.Count && !hasParams)) continue;
                 int next = 0;
-                var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                object[] call;
+                try
+                {
+                    call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
+                }
+                catch (Exception e) when (e is FormatException || e is ArgumentException || e is InvalidCastException || e is OverflowException)
+                {
+                    continue; // the arguments do not fit this overload: try the next one
+                }
                 var result = m.Invoke(null, call);
                 Console.WriteLine(args[0] + " = " + Show(result));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
