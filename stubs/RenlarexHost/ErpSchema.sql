@@ -1067,3 +1067,12 @@ CREATE TABLE ELBELORDispoArtikel (
     PRIMARY KEY (Mandant, BelPosID, Type)
 )
 GO
+-- 010 (belnetor.Mde)
+CREATE TABLE USysSetup (
+    Tree varchar(255) NOT NULL,
+    Token varchar(255) NOT NULL,
+    Property varchar(255) NOT NULL,
+    [Value] varchar(max) NULL,
+    PRIMARY KEY (Tree, Token, Property)
+)
+GO
