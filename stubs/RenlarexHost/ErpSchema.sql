@@ -1074,6 +1074,8 @@ CREATE TABLE USysSetup (
     Property varchar(255) NOT NULL,
     [Value] varchar(max) NULL,
     PRIMARY KEY (Tree, Token, Property)
+)
+GO
 -- 024, 025, 027 (RENROZO batches and serial numbers): batch TANs, special releases, feedback batches/serials, release tracking columns
 GO
 CREATE TABLE dalnoViaTan (
