@@ -1051,3 +1051,52 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 031 belnetor.Sage100.Integration.Dms: the DMS archive (configurations, documents, type mappings) and document links.
+GO
+CREATE TABLE USysDMSArchiveConfiguration (
+    ArchiveConfigurationID int NOT NULL PRIMARY KEY,
+    Bezeichnung varchar(255) NULL,
+    DmsID varchar(50) NULL,
+    DocumentInboxDirectory varchar(500) NULL,
+    ArchiveDirectory varchar(500) NULL,
+    UserName varchar(128) NULL,
+    Password varchar(128) NULL
+)
+GO
+CREATE TABLE USysDMSDocuments (
+    DMSDocumentId varchar(50) NOT NULL PRIMARY KEY,
+    DmsID varchar(50) NULL,
+    ArchiveConfigurationID int NOT NULL,
+    RegistrationId varchar(50) NULL,
+    DocumentType varchar(255) NULL,
+    Title varchar(255) NULL,
+    Parameters varchar(4000) NULL,
+    DocumentKey varchar(255) NULL,
+    SourceFile varchar(500) NULL,
+    FileName varchar(500) NULL,
+    UserName varchar(128) NULL,
+    Created datetime NULL
+)
+GO
+CREATE TABLE USysDMSDocumentTypeMapping (
+    ArchiveConfigurationID int NOT NULL,
+    ErpDocumentType varchar(255) NOT NULL,
+    MappedDocumentType varchar(255) NULL,
+    UseIndexRecordSource int NULL,
+    PRIMARY KEY (ArchiveConfigurationID, ErpDocumentType)
+)
+GO
+CREATE TABLE ELBELORDmsDocumentLink (
+    Source int NOT NULL,
+    Mandant smallint NOT NULL,
+    IntKey1 int NOT NULL,
+    IntKey2 int NULL,
+    IntKey3 int NULL,
+    VarCharKey1 varchar(255) NULL,
+    VarCharKey2 varchar(255) NULL,
+    VarCharKey3 varchar(255) NULL,
+    DMSDocumentId varchar(50) NULL,
+    IsPrintedDocument int NULL,
+    DmsID varchar(50) NULL
+)
+GO

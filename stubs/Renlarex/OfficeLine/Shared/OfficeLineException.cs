@@ -1,0 +1,28 @@
+// Stand-in for the Renlarex host: the host's base exception, with an optional error number
+// (Renlarex.OfficeLine.Shared.OfficeLineException).
+using System;
+using System.Runtime.Serialization;
+
+namespace Renlarex.OfficeLine.Shared
+{
+    [Serializable]
+    public class OfficeLineException : Exception
+    {
+        public OfficeLineException() { }
+        public OfficeLineException(string message) : base(message) { }
+        public OfficeLineException(string message, Exception innerException) : base(message, innerException) { }
+        public OfficeLineException(int errorNumber, string message) : base(message) { ErrorNumber = errorNumber; }
+        protected OfficeLineException(SerializationInfo info, StreamingContext context) : base(info, context)
+        {
+            ErrorNumber = info.GetInt32("ErrorNumber");
+        }
+
+        public int ErrorNumber { get; }
+
+        public override void GetObjectData(SerializationInfo info, StreamingContext context)
+        {
+            base.GetObjectData(info, context);
+            info.AddValue("ErrorNumber", ErrorNumber);
+        }
+    }
+}
