@@ -22,7 +22,7 @@ namespace belnetor.Sage100.Integration.Lager {
     {
         private readonly Mandant _man;
         private readonly IVBelegeItem _ivBeleg;
-        private Inventur _inventur { get; }
+        private Renlarex.OfficeLine.Wawi.LagerEngine.Inventur _inventur { get; }
 
         public InventurTyp InventurTyp
         {
@@ -56,7 +56,7 @@ namespace belnetor.Sage100.Integration.Lager {
             _ivBeleg = man.MainDevice.Entities.IVBelege.GetItem(belegjahr, man.Id, zaehlisteId);
             InventurBelege.Add(zaehlisteId, _ivBeleg);
 
-            _inventur = new Inventur(man, datum, belegjahr);
+            _inventur = new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, datum, belegjahr);
         }
 
         public IVBelegeItem GetBeleg(Mandant man, int zaehllisteId)

@@ -54,7 +54,7 @@ namespace belnetor.Sage100.Integration.Lager {
                 man.MainDevice.ExecuteScalar<int>(sql, new {mandant = man.Id, zaehllisteId = zaehllisteId});
         }
 
-        public static void LagerplatzLeerHinzufuegen(Mandant man, Inventur inventur, int zaehllisteId,
+        public static void LagerplatzLeerHinzufuegen(Mandant man, Renlarex.OfficeLine.Wawi.LagerEngine.Inventur inventur, int zaehllisteId,
             short inventurmethode, int platzId, string beschreibung,
             bool editFlag)
         {
@@ -90,7 +90,7 @@ namespace belnetor.Sage100.Integration.Lager {
             ivPos.Save((EntitySaveOptions) 4);
         }
 
-        public static void LagerplatzHinzufuegen(Mandant man, Inventur inventur, int zaehllisteId,
+        public static void LagerplatzHinzufuegen(Mandant man, Renlarex.OfficeLine.Wawi.LagerEngine.Inventur inventur, int zaehllisteId,
            short inventurmethode, int platzId, string beschreibung,
            bool editFlag)
         {
@@ -107,7 +107,7 @@ namespace belnetor.Sage100.Integration.Lager {
             }
         }
 
-        public static void ArtikelHinzufuegen(Mandant man, Inventur inventur, int zaehllisteId,
+        public static void ArtikelHinzufuegen(Mandant man, Renlarex.OfficeLine.Wawi.LagerEngine.Inventur inventur, int zaehllisteId,
             short inventurmethode, int platzId, string artikel,
             int auspraegungId, string eanNummer, string beschreibung, bool editFlag)
         {

@@ -4,6 +4,7 @@ using Renlarex.OfficeLine.Data.Articles;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using belnetor.Shared;
 using belnetor.Shared.Data;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 using belnetor.Shared.FromSage;
 using belnetor.Sage100.Integration.Lager.Properties;
 using Renlarex.OfficeLine.Engine;

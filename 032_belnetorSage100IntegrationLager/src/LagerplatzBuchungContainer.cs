@@ -3,8 +3,6 @@ using System;
 using belnetor.Shared;
 using belnetor.Shared.FromSage;
 using Renlarex.OfficeLine.Engine;
-using static belnetor.Shared.Data.MengenHelpers;
-using belnetor.Shared.Extensions;
 
 namespace belnetor.Sage100.Integration.Lager
 {

@@ -1100,3 +1100,188 @@ CREATE TABLE ELBELORDmsDocumentLink (
     DmsID varchar(50) NULL
 )
 GO
+-- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
+-- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
+GO
+CREATE TABLE ELBELORLagerbewegungsarten (
+    Mandant smallint NOT NULL,
+    Bewegungsart varchar(20) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    Bestandswirkung smallint NULL,
+    PRIMARY KEY (Mandant, Bewegungsart)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungen (
+    Mandant smallint NOT NULL,
+    BuchungsID int NOT NULL,
+    Job int NULL,
+    Bewegungsart varchar(20) NULL,
+    Bestandswirkung smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    HerkunftsLPKennung int NULL,
+    ZielLPKennung int NULL,
+    BestandsID int NULL,
+    MengeLager decimal(19,6) NULL,
+    MengeBasis decimal(19,6) NULL,
+    Einstandspreis decimal(19,6) NULL,
+    Einzelpreis decimal(19,6) NULL,
+    Referenz varchar(255) NULL,
+    Memo varchar(max) NULL,
+    Bewegungsdatum datetime NULL,
+    Jahr smallint NULL,
+    Benutzer varchar(128) NULL,
+    Status smallint NULL,
+    Intern smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, BuchungsID)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungenJobs (
+    Mandant smallint NOT NULL,
+    Job int NOT NULL,
+    Erfassungsdatum datetime NULL,
+    Belegjahr smallint NULL,
+    Benutzer varchar(128) NULL,
+    Standardtext varchar(255) NULL,
+    PRIMARY KEY (Mandant, Job)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbestaendeChargen (
+    Mandant smallint NOT NULL,
+    BestandsID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Menge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, BestandsID, Charge)
+)
+GO
+CREATE TABLE ELBELORAdressenVerweise (
+    Mandant smallint NOT NULL,
+    Adresse int NOT NULL,
+    Kategorie int NOT NULL,
+    Verweis varchar(255) NOT NULL
+)
+GO
+ALTER TABLE KHKIVBelege ADD Inventurmethode smallint NULL
+GO
+ALTER TABLE KHKIVBelege ADD USER_MDEInventurmethode smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Position int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Lagerkennung varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Dimension1 int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Dimension2 int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Dimension3 int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD InventurmethodePos smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Lagermengeneinheit varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Buchbestand decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Differenz decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD LetzterEK decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD MittlererEK decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD KalkulatorischerEK decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Bewertungssatz decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Chargenpflichtig smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Seriennrpflichtig smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD EANNummer varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Sperrstatus smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Entnahmeverfahren varchar(50) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD EditFlag smallint NULL
+GO
+CREATE TABLE KHKIVBelegePositionenHistorie (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    PlatzID int NULL,
+    Istbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionenChargen (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePosChargenHistorie (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionenSerienNr (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePosSerienNrHistorie (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionenZugaenge (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    BestandsID int NOT NULL,
+    Bestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegeKorrekturen (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NULL,
+    Korrekturart int NULL,
+    Beschreibung varchar(255) NULL,
+    Datum datetime NULL,
+    Benutzer varchar(128) NULL
+)
+GO

@@ -14,7 +14,7 @@ namespace belnetor.Shared.Data.Data
             return conn.ExecuteScalar<int>("SELECT CASE WHEN OBJECT_ID(@name) IS NULL THEN 0 ELSE 1 END", new { name }, trans) == 1;
         }
 
-        public static bool ColumnExists(IDbConnection conn, IDbTransaction trans, string table, string column)
+        public static bool ColumnExists(this IDbConnection conn, IDbTransaction trans, string table, string column)
         {
             return conn.ExecuteScalar<int>("SELECT CASE WHEN COL_LENGTH(@table, @column) IS NULL THEN 0 ELSE 1 END", new { table, column }, trans) == 1;
         }

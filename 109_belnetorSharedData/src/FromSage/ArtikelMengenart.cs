@@ -27,6 +27,7 @@ namespace belnetor.Shared.FromSage
         Lagermenge = 3,
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
-        Lagermengeneinheit = Lagermenge
+        Lagermengeneinheit = Lagermenge,
+        Bestandseinheit = Lagermenge
     }
 }

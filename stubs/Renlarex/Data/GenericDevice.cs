@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
 using System.Globalization;
+using System.Linq;
 using System.Text;
 using SqlServerStandIn;
 
@@ -51,6 +52,7 @@ namespace Renlarex.OfficeLine.Data
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
         public GenericLookup Lookup => GenericConnection.Lookup;
+        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this);
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;
 
@@ -102,10 +104,17 @@ namespace Renlarex.OfficeLine.Data
         int ExecuteNonQuery();
         IGenericReader ExecuteReader();
         object ExecuteScalar();
+        /// <summary>The command text with each @parameter replaced by its value as a SQL literal.</summary>
+        string DynamicSql { get; }
     }
 
     public interface IGenericReader : IDataReader
     {
+        string GetString(string name);
+        object GetValue(string name);
+        short GetInt16(string name);
+        int GetInt32(string name);
+        decimal GetDecimal(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -194,6 +203,10 @@ namespace Renlarex.OfficeLine.Data
         public object ExecuteScalar(string sql) => NewCommand(sql).ExecuteScalar();
         public object ExecuteScalar(IGenericCommand cmd) => cmd.DbCommand.ExecuteScalar();
 
+        /// <summary>A recordset over the rows of the query, positioned on the first row.</summary>
+        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(NewCommand(sql));
+        public IGenericRecordset OpenRecordset(string sql, bool readOnly) => OpenRecordset(sql);
+
         public void Dispose()
         {
             if (_transaction != null) { _transaction.Rollback(); _transaction = null; _level = 0; }
@@ -241,6 +254,29 @@ namespace Renlarex.OfficeLine.Data
         public int ExecuteNonQuery() => DbCommand.ExecuteNonQuery();
         public IGenericReader ExecuteReader() => new GenericReader(DbCommand.ExecuteReader());
         public object ExecuteScalar() => DbCommand.ExecuteScalar();
+
+        public string DynamicSql
+        {
+            get
+            {
+                var sql = _cmd.CommandText;
+                var ps = new List<IDataParameter>();
+                foreach (IDataParameter p in _cmd.Parameters) ps.Add(p);
+                // longest names first, so @Mandant does not eat into @MandantNeu
+                foreach (var p in ps.OrderByDescending(x => x.ParameterName.Length))
+                    sql = System.Text.RegularExpressions.Regex.Replace(sql, "@" + p.ParameterName.TrimStart('@') + "\\b", m => SqlLiteral(p.Value), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+                return sql;
+            }
+        }
+
+        internal static string SqlLiteral(object v)
+        {
+            if (v == null || v is DBNull) return "NULL";
+            if (v is string s) return "'" + s.Replace("'", "''") + "'";
+            if (v is DateTime d) return "'" + d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+            if (v is bool b) return b ? "-1" : "0";
+            return Convert.ToString(v, CultureInfo.InvariantCulture);
+        }
     }
 
     internal sealed class GenericReader : IGenericReader
@@ -276,6 +312,11 @@ namespace Renlarex.OfficeLine.Data
         public DataTable GetSchemaTable() => _r.GetSchemaTable();
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
+        public object GetValue(string name) => _r[name];
+        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(_r[name]);
+        public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(_r[name]);
+        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(_r[name]);
+        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(_r[name]);
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();
@@ -300,6 +341,11 @@ namespace Renlarex.OfficeLine.Data
             var v = _conn.NewCommand(Sql(field, table, where)).ExecuteScalar();
             return v is DBNull ? null : v;
         }
+
+        /// <summary>The value, or <paramref name="defaultValue"/> when there is no row or it is NULL.</summary>
+        public object GetValue(string field, string table, string where, object defaultValue) => GetValue(field, table, where) ?? defaultValue;
+        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where, defaultValue));
+        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where, defaultValue));
 
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 

@@ -119,6 +119,7 @@ namespace Renlarex.OfficeLine.Engine
         public ParameterBag ParameterBag { get; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
+        public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
     }
 
     public class Benutzer
@@ -175,6 +176,18 @@ namespace Renlarex.OfficeLine.Engine
             Write("[status] " + text);
         }
         public void DoStatusReset() => Status = null;
+
+        /// <summary>Questions of an engine object go to the MessageBox handlers; unanswered, a question gets the given
+        /// default answer. Every question is written to the console.</summary>
+        public event EventHandler<Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs> MessageBox;
+
+        public short DoMessageBox(int messageNumber, string text, short defaultResult)
+        {
+            var e = new Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs(messageNumber, text) { Result = defaultResult };
+            MessageBox?.Invoke(this, e);
+            Write("[message " + messageNumber + "] " + text + " -> " + e.Result);
+            return e.Result;
+        }
     }
 
     public class GarritixContextEngine : IGarritixContext
@@ -217,6 +230,8 @@ namespace Renlarex.OfficeLine.Engine
         public int Size { get; }
         public bool Readonly { get; }
         public object FieldType { get; }
+        /// <summary>The field's type as the host enum (FieldType holds it, or its number).</summary>
+        public UserDefinedFieldType Typ => FieldType is UserDefinedFieldType t ? t : (UserDefinedFieldType)Convert.ToInt32(FieldType ?? 0, CultureInfo.InvariantCulture);
         public bool Nullable { get; }
         public string DefaultValue { get; }
         public object Value { get; set; }

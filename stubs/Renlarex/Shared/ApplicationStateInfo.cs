@@ -37,7 +37,7 @@ namespace Renlarex.OfficeLine.Shared
         public override string ToString() => (Severity == ApplicationStateSeverity.Error ? "" : Severity + ": ") + Description;
     }
 
-    public class ApplicationStateInfo : IEnumerable<ApplicationStateInfoItem>
+    public class ApplicationStateInfo : IEnumerable<ApplicationStateInfoItem>, IErrors
     {
         private readonly List<ApplicationStateInfoItem> _items = new List<ApplicationStateInfoItem>();
 
@@ -86,6 +86,9 @@ namespace Renlarex.OfficeLine.Shared
         }
 
         public void Clear() => _items.Clear();
+
+        public void AppendError(int number, string description, params object[] args)
+            => AppendError(number, args == null || args.Length == 0 ? description : string.Format(description, args));
 
         public string GetDescriptionSummary() => string.Join(Environment.NewLine, _items.Select(i => i.Description));
         public string GetErrorsDescriptionSummary() => string.Join(Environment.NewLine, _items.Where(i => i.Severity == ApplicationStateSeverity.Error).Select(i => i.Description));

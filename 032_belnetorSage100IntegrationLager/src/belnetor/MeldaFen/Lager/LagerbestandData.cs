@@ -4,12 +4,14 @@ using System.Data;
 using System.Linq;
 using System.Text;
 using belnetor.Shared;
-using belnetor.MeldaFen.Data;
 using belnetor.Shared.Data;
 using belnetor.Shared.Data.Data;
+using belnetor.Sage100.Integration.Data;
+using FromSage = belnetor.Shared.FromSage;
+using DataSchemaHelper = belnetor.Shared.Data.Data.DataSchemaHelper;
 using Engine = Renlarex.OfficeLine.Engine;
 
-namespace belnetor.MeldaFen.Lager
+namespace belnetor.Sage100.Integration.Lager
 {
     public class LagerbestandData
     {
@@ -351,7 +353,7 @@ namespace belnetor.MeldaFen.Lager
         /// <summary>
         /// Returns serial-number stock per place; each serial number counts as one unit.
         /// </summary>
-        public static MengePositionItemCollection GetSeriennummerBestand(Engine.Mandant man, ArtikelItem artikel, int auspraegungId, string[] seriennummern, int[] platzIds, string[] lagerKennungen, bool ignoreSperrLager)
+        public static MengePositionItemCollection GetSeriennummerBestand(Engine.Mandant man, ArtikelItem artikel, int auspraegungId, string[] seriennummern, int[] platzIds, string[] lagerKennungen = null, bool ignoreSperrLager = false)
         {
             var sql = new StringBuilder(
                 "select distinct lbs.Seriennummer, lb.PlatzId from ELBELORLagerplatzbestaendeSerienNr lbs with (readuncommitted)");

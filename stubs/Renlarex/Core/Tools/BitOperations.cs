@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host type Renlarex.Core.Tools.BitOperations: flag tests on integer fields.
+namespace Renlarex.Core.Tools
+{
+    public static class BitOperations
+    {
+        /// <summary>True when every bit of flag is set in value.</summary>
+        public static bool IsTrue(long value, long flag) => (value & flag) == flag && flag != 0;
+    }
+}

@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Data.Entities.EntitySaveOptions: how an entity item is saved.
+namespace Renlarex.OfficeLine.Data.Entities
+{
+    public enum EntitySaveOptions
+    {
+        None = 0,
+        ForceDatabaseSave = 4
+    }
+}

@@ -1,0 +1,19 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.Entities.Main.ArtikelItem: an article (row of ELBELORArtikel).
+namespace Renlarex.OfficeLine.Data.Entities.Main
+{
+    public class ArtikelItem : EntityItem
+    {
+        public string Artikelnummer { get; set; }
+        public short Mandant { get; set; }
+        public string Matchcode { get; set; }
+        public string Artikelgruppe { get; set; }
+        public string Hauptartikelgruppe { get; set; }
+        public string Vaterartikelgruppe { get; set; }
+        public string Lagermengeneinheit { get; set; }
+        public short? Chargenpflicht { get; set; }
+        public short ChargenpflichtValue => Chargenpflicht.GetValueOrDefault();
+        public short? Nachweispflicht { get; set; }
+        public short NachweispflichtValue => Nachweispflicht.GetValueOrDefault();
+        public string Entnahmeverfahren { get; set; }
+    }
+}

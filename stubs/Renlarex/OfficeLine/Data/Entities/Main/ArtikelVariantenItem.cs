@@ -1,0 +1,13 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.Entities.Main.ArtikelVariantenItem: a variant of an article (row of ELBELORArtikelVarianten).
+namespace Renlarex.OfficeLine.Data.Entities.Main
+{
+    public class ArtikelVariantenItem : EntityItem
+    {
+        public string Artikelnummer { get; set; }
+        public short Mandant { get; set; }
+        public int AuspraegungID { get; set; }
+        public decimal? LetzterEK { get; set; }
+        public decimal? MittlererEK { get; set; }
+        public decimal? KalkulatorischerEK { get; set; }
+    }
+}

@@ -1,0 +1,28 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.Entities.Main.MainEntities (GenericDevice.Entities): the
+// entity access of the company database: its adapter (the device) and the entity repositories the project calls.
+namespace Renlarex.OfficeLine.Data.Entities.Main
+{
+    public class MainEntities
+    {
+        public MainEntities(GenericDevice device)
+        {
+            Adapter = device;
+            ArtikelStueckliste = new ArtikelStuecklisteRepository(device);
+            IVBelege = new EntityTable<IVBelegeItem>(device, "KHKIVBelege", "Jahr", "Mandant", "ZaehllisteID");
+            IVBelegePositionen = new IVBelegePositionenRepository(device);
+            Lagerplaetze = new EntityTable<LagerplaetzeItem>(device, "ELBELORLagerplaetze", "PlatzID", "Mandant");
+            Artikel = new EntityTable<ArtikelItem>(device, "ELBELORArtikel", "Artikelnummer", "Mandant");
+            ArtikelVarianten = new EntityTable<ArtikelVariantenItem>(device, "ELBELORArtikelVarianten", "Artikelnummer", "Mandant", "AuspraegungID");
+            Lagerorte = new EntityTable<LagerorteItem>(device, "ELBELORLagerorte", "Mandant", "Lagerkennung");
+        }
+
+        public GenericDevice Adapter { get; }
+        public ArtikelStuecklisteRepository ArtikelStueckliste { get; }
+        public EntityTable<IVBelegeItem> IVBelege { get; }
+        public IVBelegePositionenRepository IVBelegePositionen { get; }
+        public EntityTable<LagerplaetzeItem> Lagerplaetze { get; }
+        public EntityTable<ArtikelItem> Artikel { get; }
+        public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
+        public EntityTable<LagerorteItem> Lagerorte { get; }
+    }
+}

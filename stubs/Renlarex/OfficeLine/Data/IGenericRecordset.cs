@@ -1,0 +1,128 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.IGenericRecordset (and its state enum and the
+// recordset GenericConnection.OpenRecordset returns): an ADO-style recordset over the rows of a query, read into memory
+// when opened and positioned on the first row (BOF/EOF, MoveNext, rs("Field")). It is also an IGenericReader: Read
+// steps onto the first row, then onward.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using Renlarex.Core.Tools;
+
+namespace Renlarex.OfficeLine.Data
+{
+    public enum GenericRecordsetState
+    {
+        Closed = 0,
+        Open = 1
+    }
+
+    public interface IGenericRecordset : IDisposable
+    {
+        bool BOF { get; }
+        bool EOF { get; }
+        GenericRecordsetState State { get; }
+        object this[string name] { get; }
+        object this[int index] { get; }
+        void MoveNext();
+        void Close();
+        string GetString(string name);
+        short GetInt16(string name);
+        int GetInt32(string name);
+        decimal GetDecimal(string name);
+        bool GetDBBoolean(string name);
+    }
+
+    internal sealed class GenericRecordset : IGenericRecordset, IGenericReader
+    {
+        private readonly List<object[]> _rows = new List<object[]>();
+        private readonly List<string> _names = new List<string>();
+        private readonly Dictionary<string, int> _ordinals = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
+        private int _pos;
+        private bool _readStarted;
+
+        internal GenericRecordset(IDbCommand cmd)
+        {
+            using (var r = cmd.ExecuteReader())
+            {
+                for (int i = 0; i < r.FieldCount; i++)
+                {
+                    _names.Add(r.GetName(i));
+                    if (!_ordinals.ContainsKey(r.GetName(i))) _ordinals[r.GetName(i)] = i;
+                }
+                while (r.Read())
+                {
+                    var row = new object[r.FieldCount];
+                    r.GetValues(row);
+                    _rows.Add(row);
+                }
+            }
+            State = GenericRecordsetState.Open;
+        }
+
+        public bool BOF => _rows.Count == 0 || _pos < 0;
+        public bool EOF => _pos >= _rows.Count;
+        public GenericRecordsetState State { get; private set; }
+        public object this[string name] => Current[GetOrdinal(name)];
+        public object this[int index] => Current[index];
+
+        private object[] Current
+        {
+            get
+            {
+                if (State != GenericRecordsetState.Open) throw new InvalidOperationException("The recordset is closed.");
+                if (_pos < 0 || _pos >= _rows.Count) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
+                return _rows[_pos];
+            }
+        }
+
+        public void MoveNext() { if (_pos < _rows.Count) _pos++; }
+        public void Close() => State = GenericRecordsetState.Closed;
+        public void Dispose() => Close();
+
+        public object GetValue(string name) => this[name];
+        public string GetString(string name) => ConversionHelper.ToString(this[name]);
+        public short GetInt16(string name) => ConversionHelper.ToInt16(this[name]);
+        public int GetInt32(string name) => ConversionHelper.ToInt32(this[name]);
+        public decimal GetDecimal(string name) => ConversionHelper.ToDecimal(this[name]);
+        public bool GetDBBoolean(string name) => ConversionHelper.ToBoolean(this[name]);
+
+        // IGenericReader
+        public bool Read()
+        {
+            if (_readStarted) MoveNext();
+            _readStarted = true;
+            return !EOF;
+        }
+        public int GetOrdinal(string name)
+        {
+            if (_ordinals.TryGetValue(name, out var i)) return i;
+            throw new IndexOutOfRangeException(name);
+        }
+        public int FieldCount => _names.Count;
+        public int Depth => 0;
+        public bool IsClosed => State == GenericRecordsetState.Closed;
+        public int RecordsAffected => -1;
+        public bool NextResult() => false;
+        public DataTable GetSchemaTable() => throw new NotSupportedException();
+        public string GetName(int i) => _names[i];
+        public object GetValue(int i) => Current[i];
+        public int GetValues(object[] values) { var c = Current; Array.Copy(c, values, Math.Min(values.Length, c.Length)); return Math.Min(values.Length, c.Length); }
+        public bool IsDBNull(int i) => Current[i] == null || Current[i] is DBNull;
+        public string GetDataTypeName(int i) => GetFieldType(i).Name;
+        public Type GetFieldType(int i) => _rows.Count > 0 && _rows[0][i] != null ? _rows[0][i].GetType() : typeof(object);
+        public bool GetBoolean(int i) => ConversionHelper.ToBoolean(Current[i]);
+        public byte GetByte(int i) => ConversionHelper.ToByte(Current[i]);
+        public long GetBytes(int i, long fieldOffset, byte[] buffer, int bufferoffset, int length) => throw new NotSupportedException();
+        public char GetChar(int i) => Convert.ToChar(Current[i]);
+        public long GetChars(int i, long fieldoffset, char[] buffer, int bufferoffset, int length) => throw new NotSupportedException();
+        public IDataReader GetData(int i) => throw new NotSupportedException();
+        public DateTime GetDateTime(int i) => ConversionHelper.ToDateTime(Current[i]);
+        public decimal GetDecimal(int i) => ConversionHelper.ToDecimal(Current[i]);
+        public double GetDouble(int i) => ConversionHelper.ToDouble(Current[i]);
+        public float GetFloat(int i) => ConversionHelper.ToSingle(Current[i]);
+        public Guid GetGuid(int i) => (Guid)Current[i];
+        public short GetInt16(int i) => ConversionHelper.ToInt16(Current[i]);
+        public int GetInt32(int i) => ConversionHelper.ToInt32(Current[i]);
+        public long GetInt64(int i) => ConversionHelper.ToInt64(Current[i]);
+        public string GetString(int i) => ConversionHelper.ToString(Current[i]);
+    }
+}

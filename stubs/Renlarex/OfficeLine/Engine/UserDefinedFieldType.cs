@@ -1,0 +1,14 @@
+// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Engine.UserDefinedFieldType: the type of a user-defined
+// field (USysClassFields.Type).
+namespace Renlarex.OfficeLine.Engine
+{
+    public enum UserDefinedFieldType
+    {
+        Flag = 1,
+        SmallNumber = 3,
+        Number = 4,
+        Price = 5,
+        Dates = 8,
+        Text = 10
+    }
+}
