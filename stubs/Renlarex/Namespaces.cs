@@ -50,7 +50,6 @@ namespace Renlarex.Core.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.SystemUtilities { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.COMInteropHelper { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.DateTimeHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Expression { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
@@ -58,7 +57,6 @@ namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMark
 namespace Renlarex.Core.Tools.Info { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Log { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.LogHelper { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.SqlStrings { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StrComparison { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StringHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.XmlHelper { internal static class NamespaceMarker { } }

@@ -69,6 +69,8 @@ namespace Renlarex.Core.Tools
         }
         public string Name { get; }
         public string Password { get; }
+        /// <summary>The stand-in logs in by name and password only.</summary>
+        public bool UseIntegratedSecurity => false;
     }
 
     public class SecureCredential

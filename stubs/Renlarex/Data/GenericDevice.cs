@@ -53,6 +53,9 @@ namespace Renlarex.OfficeLine.Data
         public GenericLookup Lookup => GenericConnection.Lookup;
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;
+        private Renlarex.OfficeLine.Data.Entities.Main.MainEntities _entities;
+        /// <summary>The entity layer: typed rows of the company tables.</summary>
+        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => _entities ?? (_entities = new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this));
 
         /// <summary>
         /// The host sends statements over a second connection while this is set. A SQLite file has a single
@@ -106,6 +109,7 @@ namespace Renlarex.OfficeLine.Data
 
     public interface IGenericReader : IDataReader
     {
+        object GetValue(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -276,6 +280,7 @@ namespace Renlarex.OfficeLine.Data
         public DataTable GetSchemaTable() => _r.GetSchemaTable();
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
+        public object GetValue(string name) => _r[name];
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();

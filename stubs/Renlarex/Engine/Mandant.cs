@@ -119,6 +119,9 @@ namespace Renlarex.OfficeLine.Engine
         public ParameterBag ParameterBag { get; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
+        /// <summary>The name of the company's database (the SQLite file's name without extension).</summary>
+        public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile);
+        public TranslationService TranslationService { get; } = new TranslationService();
     }
 
     public class Benutzer

@@ -47,17 +47,25 @@ namespace Renlarex.Shared.RealTimeData.Common
 
     public class NamedParameter
     {
+        public NamedParameter() { }
+
         public NamedParameter(string name, object value) : this(name, value, DataTypeSimple.String) { }
 
         public NamedParameter(string name, object value, DataTypeSimple dataType)
         {
             Name = name;
-            Value = value;
+            Value = ToText(value);
             DataType = dataType;
         }
 
+        /// <summary>The host passes every parameter value as text (numbers invariant, dates ISO).</summary>
+        internal static string ToText(object value) =>
+            value == null || value is DBNull ? null
+            : value is DateTime d ? d.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+            : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
+
         public string Name { get; set; }
-        public object Value { get; set; }
+        public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
 
         public override string ToString() => Name + "=" + Value;
@@ -72,7 +80,18 @@ namespace Renlarex.Shared.RealTimeData.Common
         {
             var p = TryGetItem(name);
             if (p == null) Add(new NamedParameter(name, value));
-            else p.Value = value;
+            else p.Value = NamedParameter.ToText(value);
+        }
+
+        /// <summary>Sets each given parameter: the value of one of the same name is replaced, a new one is added.</summary>
+        public void Upsert(IEnumerable<NamedParameter> parameters)
+        {
+            foreach (var n in parameters)
+            {
+                var p = TryGetItem(n.Name);
+                if (p == null) Add(new NamedParameter { Name = n.Name, Value = n.Value, DataType = n.DataType });
+                else { p.Value = n.Value; p.DataType = n.DataType; }
+            }
         }
     }
 

@@ -1,0 +1,10 @@
+// Stand-in for the Renlarex host: the conversion extension methods of Renlarex.Core.Tools (value.ToInt32() ...),
+// each doing what ConversionHelper does with the value.
+namespace Renlarex.Core.Tools
+{
+    public static class ConversionExtensions
+    {
+        public static int ToInt32(this object value) => ConversionHelper.ToInt32(value);
+        public static short ToInt16(this object value) => ConversionHelper.ToInt16(value);
+    }
+}

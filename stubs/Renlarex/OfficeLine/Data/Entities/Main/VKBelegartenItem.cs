@@ -1,0 +1,10 @@
+// Stand-in for the Renlarex host: VKBelegartenItem (Renlarex.OfficeLine.Data.Entities.Main), a row of KHKVKBelegarten.
+namespace Renlarex.OfficeLine.Data.Entities.Main
+{
+    public class VKBelegartenItem
+    {
+        public string Kennzeichen { get; set; }
+        /// <summary>Stock effect of the document type: negative withdraws, 0 none, positive adds.</summary>
+        public short LagerbuchungWirkung { get; set; }
+    }
+}

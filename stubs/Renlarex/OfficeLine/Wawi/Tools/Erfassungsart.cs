@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host: Erfassungsart (Renlarex.OfficeLine.Wawi.Tools).
+namespace Renlarex.OfficeLine.Wawi.Tools
+{
+    public enum Erfassungsart
+    {
+        Verkauf = 4000,
+        Einkauf = 4100,
+    }
+}
