@@ -1,6 +1,6 @@
 namespace belnetor.Sage100.RealTimeData
 {
-    public class Enumerations : Renlarex.Shared.RealTimeData.Common.Enumerations
+    public class Enumerations
     {
         /// <summary>
         /// Container states, kept separate from the SDK's DataContainerState.

@@ -1051,3 +1051,118 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 035 (print processes, print marks), 014, 040: ERP tables the print engine, the Excel export and the RealTimeData macros use.
+GO
+CREATE TABLE ELBELORDruckprozesse2 (
+    TAN int NOT NULL,
+    Mandant smallint NOT NULL,
+    Typ smallint NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    Variante varchar(255) NULL,
+    PRIMARY KEY (TAN, Mandant)
+)
+GO
+CREATE TABLE ELBELORDruckprozesseBelegarten2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckprozessTAN int NOT NULL,
+    Belegkennzeichen varchar(255) NOT NULL,
+    IstStandard smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelege2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckprozessTAN int NOT NULL,
+    Druckindex smallint NULL,
+    Bemerkung varchar(255) NULL,
+    BerichtName varchar(255) NULL,
+    Druckmodus smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    IstHauptbeleg smallint NULL,
+    IstErstesExemplarEinOriginal smallint NULL,
+    abaBerichtTyp smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelegeBenutzer2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckbelegTAN int NOT NULL,
+    UserName varchar(255) NULL,
+    ComputerName varchar(255) NULL,
+    Drucker1 varchar(255) NULL,
+    Drucker2 varchar(255) NULL,
+    Drucker3 varchar(255) NULL,
+    Papierschacht1 varchar(255) NULL,
+    Papierschacht2 varchar(255) NULL,
+    Papierschacht3 varchar(255) NULL,
+    MitHintergrundbild smallint NULL,
+    DruckerzuordnungAktiv smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckbelegeKennzeichen (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Typ smallint NOT NULL,
+    Druckbeleg smallint NOT NULL,
+    BerichtName varchar(255) NOT NULL,
+    DruckbelegTAN int NULL,
+    Druckindex smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    Druckkennzeichen smallint NULL,
+    Datum datetime NULL,
+    Mitarbeiter varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID, Typ, Druckbeleg, BerichtName)
+)
+GO
+CREATE TABLE USysMetadataCache (
+    ResourceType varchar(255) NOT NULL,
+    Name varchar(255) NOT NULL,
+    Language varchar(10) NOT NULL,
+    KeyValue varchar(255) NOT NULL,
+    Title varchar(255) NULL,
+    PartnerId varchar(255) NOT NULL,
+    PackageId varchar(255) NOT NULL,
+    GroupName varchar(255) NULL,
+    PRIMARY KEY (ResourceType, KeyValue, Language, PartnerId, PackageId)
+)
+GO
+CREATE TABLE tblPrintMain (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    PrintPosType int NULL,
+    InfodruckID int NULL,
+    InfodruckDatum datetime NULL,
+    PRIMARY KEY (ConnID, ID)
+)
+GO
+ALTER TABLE ELBELORVKBelege ADD Status smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Druckprozess int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD LagerJobID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Status smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Druckprozess int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD LagerJobID int NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+CREATE VIEW KHKEKBelege AS SELECT * FROM ELBELOREKBelege
+GO
+CREATE VIEW KHKEKBelegarten AS SELECT * FROM ELBELOREKBelegarten
+GO
+-- The ERP lets the code update its KHK* document views (print status and process): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKBelege_Update INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+CREATE TRIGGER KHKEKBelege_Update INSTEAD OF UPDATE ON KHKEKBelege
+BEGIN
+    UPDATE ELBELOREKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO

@@ -173,7 +173,7 @@ namespace RenlarexHost
             return 0;
         }
 
-        /// <summary>Calls a public static method: Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
+        /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
         /// open company's; the others take the command-line arguments in order.</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
@@ -189,7 +189,7 @@ namespace RenlarexHost
                 Console.WriteLine(args[0] + " = " + Show(prop.GetValue(null)));
                 return 0;
             }
-            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static).Where(m => m.Name == args[0].Substring(dot + 1)))
+            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static | BindingFlags.Instance).Where(m => m.Name == args[0].Substring(dot + 1)).OrderBy(m => m.IsStatic ? 0 : 1))
             {
                 var ps = m.GetParameters();
                 bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
@@ -200,7 +200,8 @@ namespace RenlarexHost
                 var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
-                var result = m.Invoke(null, call);
+                // an instance method runs on a new object made with the type's parameterless constructor
+                var result = m.Invoke(m.IsStatic ? null : Activator.CreateInstance(type), call);
                 Console.WriteLine(args[0] + " = " + Show(result));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
@@ -228,6 +229,13 @@ namespace RenlarexHost
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
             if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
+            if (t == typeof(NamedParameters) && s.StartsWith("{") && s.EndsWith("}"))
+            {
+                // named parameters: {Name=value;Name=value}
+                var prms = new NamedParameters();
+                prms.AddRange(Pairs(s.Substring(1, s.Length - 2).Split(';')).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+                return prms;
+            }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
                 // an object: {Property=value;Property=value}
