@@ -94,7 +94,7 @@ namespace belnetor.Sage100.RealTimeData
         /// Fills expiry date and long text of a batch position from stored batch data for the
         /// article, variant and batch.
         /// </summary>
-        private static void LagerbuchungAssistentProxySetCharge(Mandant mandant, ArtikelData artikelData, ChargenPosition chargenPosition)
+        private static void LagerbuchungAssistentProxySetCharge(Mandant mandant, Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.ArtikelData artikelData, ChargenPosition chargenPosition)
         {
             var charge = ChargeData.GetCharge(mandant.MainDevice.RealConnection(), mandant.MainDevice.RealTransaction(),
                 mandant.Id, artikelData.Artikelnummer, artikelData.AuspraegungId, chargenPosition.Charge);

@@ -1,6 +1,7 @@
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.RealTimeData.DataServices;
 using belnetor.Sage100.RealTimeData.Helper;
+using DataServiceHelper = belnetor.Sage100.RealTimeData.DataServices.DataServiceHelper;
 using belnetor.Shared.Data;
 using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;

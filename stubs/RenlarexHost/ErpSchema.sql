@@ -1166,3 +1166,25 @@ BEGIN
     UPDATE ELBELOREKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
 END
 GO
+-- 040: user privileges (Mandant.Security); a right without a row is granted.
+CREATE TABLE USysSecurityPrivileges (
+    UserName varchar(255) NOT NULL,
+    Mandant smallint NOT NULL,
+    Permission varchar(255) NOT NULL,
+    [Option] varchar(255) NOT NULL DEFAULT '',
+    Recht char(1) NOT NULL,
+    Erlaubt smallint NULL,
+    PRIMARY KEY (UserName, Mandant, Permission, [Option], Recht)
+)
+GO
+-- 040: the user's stored preferences (Benutzer.GetPreference/SetPreference).
+CREATE TABLE USysUserPreferences (
+    UserName varchar(255) NOT NULL,
+    Application varchar(255) NOT NULL,
+    Section varchar(255) NOT NULL,
+    Form varchar(255) NOT NULL,
+    Name varchar(255) NOT NULL,
+    Wert varchar(max) NULL,
+    PRIMARY KEY (UserName, Application, Section, Form, Name)
+)
+GO

@@ -46,6 +46,14 @@ namespace Renlarex.Core.Tools
             return DateTime.Parse(s, CultureInfo.InvariantCulture);
         }
 
+        /// <summary>With ignoreGlobalization a text is read with the invariant culture ("0.2").</summary>
+        public static decimal ToDecimal(object value, bool ignoreGlobalization) =>
+            ignoreGlobalization && value is string s ? (s.Trim().Length == 0 ? 0m : decimal.Parse(s.Trim(), NumberStyles.Any, CultureInfo.InvariantCulture)) : ToDecimal(value);
+
+        /// <summary>With useCurrentCulture false the value is written with the invariant culture.</summary>
+        public static string ToString(object value, bool useCurrentCulture) =>
+            IsNullValue(value) ? string.Empty : Convert.ToString(value, useCurrentCulture ? CultureInfo.CurrentCulture : CultureInfo.InvariantCulture);
+
         public static object ReplaceNullByArgument(object value, object argument) => IsNullValue(value) ? argument : value;
         public static object EmptyStringToNull(object value) => IsEmpty(value) ? null : value;
         public static string EmptyStringToNull(string value) => string.IsNullOrEmpty(value) ? null : value;

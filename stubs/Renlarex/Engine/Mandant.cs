@@ -5,6 +5,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using Renlarex.Core.MultiUser;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
@@ -122,6 +123,8 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>The name of the company's database (the SQLite file's name without extension).</summary>
         public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile);
         public TranslationService TranslationService { get; } = new TranslationService();
+        private MandantSecurity _security;
+        public MandantSecurity Security => _security ?? (_security = new MandantSecurity(MainDevice));
     }
 
     public class Benutzer
@@ -138,6 +141,26 @@ namespace Renlarex.OfficeLine.Engine
         public string Name { get; }
         public object GetPreference(string key, object defaultValue = null) => _preferences.TryGetValue(key, out var v) ? v : defaultValue;
         public void SetPreference(string key, object value) => _preferences[key] = value;
+
+        /// <summary>A stored preference of the user (USysUserPreferences: application, section, form, name); defaultValue when none.</summary>
+        public string GetPreference(string application, string section, string form, string name, string defaultValue)
+        {
+            var v = Mandant.MainDevice.Lookup.GetValue("Wert", "USysUserPreferences", PreferenceWhere(application, section, form, name));
+            return v == null || v is DBNull ? defaultValue : Convert.ToString(v, CultureInfo.InvariantCulture);
+        }
+
+        public void SetPreference(string application, string section, string form, string name, string value)
+        {
+            var conn = Mandant.MainDevice.GenericConnection;
+            conn.ExecuteNonQuery("DELETE FROM USysUserPreferences WHERE " + PreferenceWhere(application, section, form, name));
+            conn.ExecuteNonQuery("INSERT INTO USysUserPreferences (UserName, Application, Section, Form, Name, Wert) VALUES ("
+                                 + string.Join(", ", new[] { Name, application, section, form ?? string.Empty, name, value }.Select(Sql)) + ")");
+        }
+
+        private static string Sql(string s) => s == null ? "NULL" : "'" + s.Replace("'", "''") + "'";
+
+        private string PreferenceWhere(string application, string section, string form, string name) =>
+            "UserName = " + Sql(Name) + " AND Application = " + Sql(application) + " AND Section = " + Sql(section) + " AND Form = " + Sql(form ?? string.Empty) + " AND Name = " + Sql(name);
     }
 
     /// <summary>Progress and status messages of a running job: the stand-in writes them to the console.</summary>

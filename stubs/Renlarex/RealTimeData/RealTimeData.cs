@@ -65,6 +65,8 @@ namespace Renlarex.Shared.RealTimeData.Common
             : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
 
         public string Name { get; set; }
+        /// <summary>The parameter's name as the AppDesigner keys it (the same as Name).</summary>
+        public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
 
@@ -164,6 +166,8 @@ namespace Renlarex.OfficeLine.Shared.ClientActions
     {
         protected Mandant Mandant { get; private set; }
         protected string FunctionName { get; private set; }
+        /// <summary>The macro variables the client call hands back to the calling macro.</summary>
+        protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
         protected abstract string Execute();
 

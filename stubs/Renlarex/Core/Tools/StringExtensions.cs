@@ -1,5 +1,9 @@
-// Stand-in for the Renlarex host: the string extension methods of Renlarex.Core.Tools (Left/Right as in VB).
+// Stand-in for the Renlarex host: the string extension methods of Renlarex.Core.Tools (Left/Right as in VB, Base64 of the
+// UTF-8 text, Contains of a text list with a comparison).
 using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
 
 namespace Renlarex.Core.Tools
 {
@@ -18,5 +22,12 @@ namespace Renlarex.Core.Tools
             if (string.IsNullOrEmpty(value)) return string.Empty;
             return value.Length <= length ? value : value.Substring(0, Math.Max(0, length));
         }
+
+        public static string Base64Encode(this string value) => Convert.ToBase64String(Encoding.UTF8.GetBytes(value));
+
+        public static string Base64Decode(this string value) => Encoding.UTF8.GetString(Convert.FromBase64String(value));
+
+        public static bool Contains(this IEnumerable<string> values, string value, StringComparison comparison) =>
+            values != null && values.Any(v => string.Equals(v, value, comparison));
     }
 }

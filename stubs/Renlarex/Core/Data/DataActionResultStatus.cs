@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host: the outcome of a RealTimeData data action (Renlarex.Core.Data).
+namespace Renlarex.Core.Data
+{
+    public enum DataActionResultStatus
+    {
+        Ok = 0,
+        Error = 1
+    }
+}

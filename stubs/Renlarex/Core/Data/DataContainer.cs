@@ -1,0 +1,33 @@
+// Stand-in for the Renlarex host: the RealTimeData data container (Renlarex.Core.Data): named field values, named
+// children (container sets or other objects), the key and uuid of the record and its state.
+using System;
+using System.Collections.Generic;
+
+namespace Renlarex.Core.Data
+{
+    public class DataContainer
+    {
+        private readonly Dictionary<string, object> _fields = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        private readonly Dictionary<string, object> _children = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        public object this[string name]
+        {
+            get => _fields.TryGetValue(name, out var v) ? v : null;
+            set => _fields[name] = value;
+        }
+
+        public IEnumerable<KeyValuePair<string, object>> FieldEntries => _fields;
+        public string KeyValue { get; set; }
+        public string UuidValue { get; set; }
+        public DateTime? LastUpdated { get; set; }
+        public DataContainerState State { get; set; }
+
+        public bool ContainsField(string name) => _fields.ContainsKey(name);
+        public bool TryGetValue(string name, out object value) => _fields.TryGetValue(name, out value);
+        public void Fill(string name, object value) => _fields[name] = value;
+
+        public bool ContainsChild(string name) => _children.ContainsKey(name);
+        public object GetChild(string name) => _children.TryGetValue(name, out var c) ? c : null;
+        public void SetChild(object child, string name) => _children[name] = child;
+    }
+}

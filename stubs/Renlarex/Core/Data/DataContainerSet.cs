@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host: a list of data containers (a child table of a RealTimeData container).
+using System.Collections.Generic;
+
+namespace Renlarex.Core.Data
+{
+    public class DataContainerSet : List<DataContainer>
+    {
+    }
+}

@@ -1,0 +1,59 @@
+// Stand-in for the Renlarex host: base of an AppDesigner data service (Renlarex.OfficeLine.Shared.RealTimeData). The
+// host prepares it with the metadata and the company, then calls the data actions; an action the service does not
+// override answers with an error status. The host runner (stubs/RenlarexHost) lists the derived services.
+using Renlarex.Core.Data;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.Shared.RealTimeData.Common;
+
+namespace Renlarex.OfficeLine.Shared.RealTimeData
+{
+    public abstract class DataServiceBase
+    {
+        protected Mandant Mandant { get; private set; }
+        protected RealTimeDataContext Context { get; private set; }
+        protected DataStructure MetadataAsDataStructure { get; set; }
+        protected DataEditPart MetadataDataEditPart { get; set; }
+
+        /// <summary>The host's start of a data service: the company it works on.</summary>
+        public void Initialize(Mandant mandant)
+        {
+            Mandant = mandant;
+            Context = new RealTimeDataContext(mandant);
+        }
+
+        public virtual void PrepareMetadata(DataObjectBase rawMetadata) { }
+
+        public virtual DataActionResult<DataContainer> GetItem(DataActionRequest request) => NotSupported<DataContainer>();
+        public virtual DataActionResult<DataContainerSet> GetList(DataActionRequest request) => NotSupported<DataContainerSet>();
+        public virtual DataActionResult<DataContainer> GetTemplate(DataActionRequest request)
+        {
+            var template = new DataContainer { State = DataContainerState.New };
+            GetDefaultTemplate(template);
+            return new DataActionResult<DataContainer> { Data = template };
+        }
+        public virtual DataActionResult<DataContainer> Create(DataActionRequest<DataContainer> request) => NotSupported<DataContainer>();
+        public virtual DataActionResult<DataContainer> Update(DataActionRequest<DataContainer> request) => NotSupported<DataContainer>();
+        public virtual DataActionResult Delete(DataActionRequest request) => NotSupported<object>();
+        public virtual DataServiceExecuteResponse Execute(DataServiceExecuteRequest request)
+        {
+            var r = new DataServiceExecuteResponse { Status = DataActionResultStatus.Error };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = GetType().Name + " has no method " + request?.MethodName });
+            return r;
+        }
+
+        /// <summary>Fills a new container with an empty value for each field of the data structure.</summary>
+        protected void GetDefaultTemplate(DataContainer container)
+        {
+            if (MetadataAsDataStructure == null) return;
+            foreach (var f in MetadataAsDataStructure.Fields)
+                if (!container.ContainsField(f.Name)) container.Fill(f.Name, null);
+        }
+
+        private DataActionResult<T> NotSupported<T>()
+        {
+            var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = GetType().Name + ": action not supported." });
+            return r;
+        }
+    }
+}

@@ -1,0 +1,15 @@
+// Stand-in for the Renlarex host: a request to a data service (Renlarex.Shared.RealTimeData.Common): the record key,
+// the named parameters and, in the generic form, the data sent.
+namespace Renlarex.Shared.RealTimeData.Common
+{
+    public class DataActionRequest
+    {
+        public string Key { get; set; }
+        public NamedParameters NamedParameters { get; set; } = new NamedParameters();
+    }
+
+    public class DataActionRequest<T> : DataActionRequest
+    {
+        public T Data { get; set; }
+    }
+}

@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host: a field of a RealTimeData data structure (Renlarex.Shared.RealTimeData.Common).
+namespace Renlarex.Shared.RealTimeData.Common
+{
+    public class DataStructureField
+    {
+        public string Name { get; set; }
+        public bool IsReadOnly { get; set; }
+    }
+}
