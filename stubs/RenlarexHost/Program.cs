@@ -176,25 +176,26 @@ namespace RenlarexHost
         /// <summary>Results of the invokes of this run: $1, $2, … in later arguments.</summary>
         private static readonly List<object> Results = new List<object>();
 
-        /// <summary>Calls a public static method: Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
+        /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
         /// open company's; the others take the command-line arguments in order. Several invokes run in one company when
         /// separated by "--then"; an argument $n is the result of the n-th, [$1,$2] a list of results. The target may also be
         /// Namespace.Type.new (a constructor, host parameters filled the same way), $n.Member (an instance method or property
         /// of a result) or $n.Member=value (set a property or field). ByRef parameters are shown after the call.</summary>
         private static int Invoke(Mandant man, List<string> allArgs)
         {
+            invokeMandant = man;
             int rc = 0;
             var part = new List<string>();
             foreach (var a in allArgs.Concat(new[] { "--then" }))
             {
                 if (a != "--then") { part.Add(a); continue; }
-                if (part.Count > 0) rc = InvokeOne(man, part);
+                if (part.Count > 0) rc = (int)InvokeCore(man, part, false);
                 part = new List<string>();
             }
             return rc;
         }
 
-        private static int InvokeOne(Mandant man, List<string> args)
+        private static object InvokeCore(Mandant man, List<string> args, bool nested)
         {
             var target = args[0];
             var values = args.Skip(1).ToList();
@@ -229,14 +230,15 @@ namespace RenlarexHost
                        ?? throw new ArgumentException("no type " + typeName);
                 member = target.Substring(dot + 1);
             }
-            var flags = BindingFlags.Public | (instance == null ? BindingFlags.Static : BindingFlags.Instance) | BindingFlags.IgnoreCase;
             if (values.Count == 0)
             {
+                var flags = BindingFlags.Public | BindingFlags.IgnoreCase | (instance == null ? BindingFlags.Static : BindingFlags.Instance);
                 var prop = type.GetProperty(member, flags);
                 var field = prop == null ? type.GetField(member, flags) : null;
                 if (prop != null && prop.GetIndexParameters().Length == 0 || field != null)
                 {
                     var v = prop != null ? prop.GetValue(instance) : field.GetValue(instance);
+                    if (nested) return v;
                     Results.Add(v);
                     Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(v));
                     return 0;
@@ -244,9 +246,10 @@ namespace RenlarexHost
             }
             var candidates = member == "new" && instance == null
                 ? type.GetConstructors().Cast<MethodBase>()
-                : type.GetMethods(flags).Where(m => string.Equals(m.Name, member, StringComparison.OrdinalIgnoreCase)).Cast<MethodBase>();
-            // of overloads with as many parameters, the one whose typed (non-string) parameters take the arguments comes first
-            foreach (var m in candidates.OrderBy(m => m.GetParameters().Length).ThenByDescending(m => Fits(m, values)))
+                : type.GetMethods(BindingFlags.Public | BindingFlags.Instance | (instance == null ? BindingFlags.Static : 0))
+                      .Where(m => string.Equals(m.Name, member, StringComparison.OrdinalIgnoreCase)).Cast<MethodBase>();
+            // fewer parameters first; of as many, the one whose typed parameters take the arguments, then static before instance
+            foreach (var m in candidates.OrderBy(m => m.GetParameters().Length).ThenByDescending(m => Fits(m, values)).ThenBy(m => m.IsStatic ? 0 : 1))
             {
                 var ps = m.GetParameters();
                 bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
@@ -254,10 +257,20 @@ namespace RenlarexHost
                 int required = own.Count(p => !p.IsOptional);
                 if (values.Count < required || (values.Count > own.Count && !hasParams)) continue;
                 int next = 0;
-                var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                object[] call;
+                try
+                {
+                    call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : (p.IsOptional ? p.DefaultValue : null)).ToArray();
-                var result = m is ConstructorInfo c ? c.Invoke(call) : m.Invoke(instance, call);
+                }
+                catch (Exception e) when (e is FormatException || e is ArgumentException || e is InvalidCastException || e is OverflowException)
+                {
+                    continue; // the arguments do not fit this overload: try the next one
+                }
+                // an instance method runs on the result named, or on a new object made with the type's parameterless constructor
+                var result = m is ConstructorInfo c ? c.Invoke(call) : m.Invoke(m.IsStatic ? null : instance ?? Activator.CreateInstance(type), call);
+                if (nested) return result;
                 Results.Add(result);
                 Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(result));
                 for (int i = 0; i < ps.Length; i++)
@@ -265,8 +278,10 @@ namespace RenlarexHost
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
-            throw new ArgumentException("no " + (instance == null ? "static " : "") + "method " + target + " taking " + values.Count + " argument(s)");
+            throw new ArgumentException("no method " + target + " taking " + values.Count + " argument(s)");
         }
+
+        private static object Result(string reference) => Results[int.Parse(reference.Substring(1), CultureInfo.InvariantCulture) - 1];
 
         private static int Fits(MethodBase m, List<string> values)
         {
@@ -286,7 +301,17 @@ namespace RenlarexHost
             return score;
         }
 
-        private static object Result(string reference) => Results[int.Parse(reference.Substring(1), CultureInfo.InvariantCulture) - 1];
+        private static Mandant invokeMandant;
+
+        // An argument "=Namespace.Type.Method(a,b)" is the result of that static call (host parameters filled as above).
+        private static object InvokeNested(string call)
+        {
+            int open = call.IndexOf('(');
+            var inner = call.Substring(open + 1, call.Length - open - 2);
+            var parts = new List<string> { call.Substring(0, open) };
+            if (inner.Length > 0) parts.AddRange(inner.Split(','));
+            return InvokeCore(invokeMandant, parts, true);
+        }
 
         private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
                                                        || t == typeof(Benutzer) || t == typeof(GenericDevice);
@@ -309,14 +334,32 @@ namespace RenlarexHost
             if (s.StartsWith("[", StringComparison.Ordinal) && s.EndsWith("]", StringComparison.Ordinal) && t != typeof(string))
             {
                 // a list of results: [$1,$2]
-                var list = (IList)Activator.CreateInstance(t);
-                foreach (var r in s.Substring(1, s.Length - 2).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)) list.Add(Result(r.Trim()));
-                return list;
+                var results = (IList)Activator.CreateInstance(t);
+                foreach (var r in s.Substring(1, s.Length - 2).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)) results.Add(Result(r.Trim()));
+                return results;
             }
             if (t == typeof(string)) return s;
+            if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
+            var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0] : null;
+            if (element != null)
+            {
+                // a list: a,b,c (array, List<T>, HashSet<T>)
+                var items = s.Length == 0 ? new string[0] : s.Split(',');
+                var list = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(element));
+                foreach (var item in items) list.Add(Convert(item, element));
+                if (t.IsArray) { var a = Array.CreateInstance(element, list.Count); list.CopyTo(a, 0); return a; }
+                return t.IsAssignableFrom(list.GetType()) ? list : Activator.CreateInstance(t, list);
+            }
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
             if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
+            if (t == typeof(NamedParameters) && s.StartsWith("{") && s.EndsWith("}"))
+            {
+                // named parameters: {Name=value;Name=value}
+                var prms = new NamedParameters();
+                prms.AddRange(Pairs(s.Substring(1, s.Length - 2).Split(';')).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+                return prms;
+            }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
                 // an object: {Property=value;Property=value}

@@ -61,9 +61,11 @@ namespace Renlarex.OfficeLine.Data
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
         public GenericLookup Lookup => GenericConnection.Lookup;
-        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this);
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;
+        private Renlarex.OfficeLine.Data.Entities.Main.MainEntities _entities;
+        /// <summary>The entity layer: typed rows of the company tables.</summary>
+        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => _entities ?? (_entities = new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this));
 
         /// <summary>
         /// The host sends statements over a second connection while this is set. A SQLite file has a single
@@ -122,6 +124,7 @@ namespace Renlarex.OfficeLine.Data
         bool HasRows { get; }
         /// <summary>True when the result has a column of that name.</summary>
         bool Contains(string name);
+        object GetValue(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -333,6 +336,7 @@ namespace Renlarex.OfficeLine.Data
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
         public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
+        public object GetValue(string name) => _r[name];
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();

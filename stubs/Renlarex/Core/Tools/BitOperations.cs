@@ -1,6 +1,4 @@
-// Stand-in for the Renlarex host: bit flags in integer status fields (Renlarex.Core.Tools.BitOperations).
-using System;
-
+// Stand-in for the Renlarex host type Renlarex.Core.Tools.BitOperations: flag tests on integer fields.
 namespace Renlarex.Core.Tools
 {
     public static class BitOperations

@@ -149,6 +149,7 @@ namespace Renlarex.OfficeLine.Data
             return !EOF;
         }
         public bool Contains(string name) => _columns.Exists(c => string.Equals(c, name, StringComparison.OrdinalIgnoreCase));
+        public object GetValue(string name) => this[name];
         public object this[int i] => Current[i];
         public int GetOrdinal(string name) => Ordinal(name);
         public int FieldCount => _columns.Count;

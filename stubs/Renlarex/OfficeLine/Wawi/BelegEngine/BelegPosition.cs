@@ -29,7 +29,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal MengeBasis { get; set; }
         public short MengeBasisNks { get; set; }
         public short MengeLagerNks { get; set; }
-        public Renlarex.OfficeLine.Engine.ArtikelMengenart Mengenart { get; set; }
+        public short Mengenart { get; set; }
         public string Mengeneinheit { get; set; } = string.Empty;
         public int Preiseinheit { get; set; }
         public int Preisquotient { get; set; }

@@ -1,5 +1,5 @@
-// Stand-in for the Renlarex host: the batch entries of a stock position
-// (Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragCollection).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragCollection: the batches of a
+// stock position, in the order added (an optional key as in the host's keyed collection).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine

@@ -14,7 +14,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         }
 
         /// <summary>The withdrawal method of the article (ELBELORArtikel.Entnahmeverfahren, e.g. FIFO); empty when none is set.</summary>
-        public string Entnahmeverfahren(string artikelnummer)
-            => _man.MainDevice.Lookup.GetString("Entnahmeverfahren", "ELBELORArtikel", "Mandant = " + _man.Id + " AND Artikelnummer = '" + (artikelnummer ?? string.Empty).Replace("'", "''") + "'");
+        public string Entnahmeverfahren(object artikelnummer)
+            => _man.MainDevice.Lookup.GetString("Entnahmeverfahren", "ELBELORArtikel", "Mandant = " + _man.Id + " AND Artikelnummer = '" + (Convert.ToString(artikelnummer) ?? string.Empty).Replace("'", "''") + "'");
     }
 }

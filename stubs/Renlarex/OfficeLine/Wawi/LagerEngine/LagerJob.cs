@@ -1,68 +1,76 @@
-// Stand-in for the Renlarex host: a stock job, the header that groups stock bookings, stored in
-// ELBELORLagerplatzbuchungenJobs (Renlarex.OfficeLine.Wawi.LagerEngine.LagerJob).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerJob: the stock job that groups the
+// bookings saved together (ELBELORLagerplatzbuchungenJobs). Its number is drawn when it is made; the row is written with its
+// first booking.
 using System;
 using Renlarex.OfficeLine.Engine;
-using Renlarex.OfficeLine.Shared;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class LagerJob
     {
-        private readonly Mandant _mandant;
+        private readonly Mandant _man;
+
+        public LagerJob(Mandant man, DateTime belegdatum, short belegjahr)
+        {
+            _man = man;
+            Belegdatum = belegdatum;
+            Belegjahr = belegjahr;
+            Erfassungsdatum = belegdatum;
+            JobHandle = man.MainDevice.GetTan("ELBELORLagerplatzbuchungenJobs", man.Id);
+        }
 
         public LagerJob() { }
 
-        public LagerJob(Mandant mandant, DateTime datum, short mandantenJahr, bool readOnly)
-        {
-            _mandant = mandant;
-            Erfassungsdatum = datum.Date;
-            MandantenJahr = mandantenJahr;
-        }
+        public LagerJob(Mandant man, DateTime datum, short mandantenJahr, bool readOnly) : this(man, datum, mandantenJahr) { }
 
-        public LagerJob(Mandant mandant, DateTime belegdatum, short belegjahr) : this(mandant, belegdatum, belegjahr, false) { }
-
-        /// <summary>The number of a saved job.</summary>
         public int JobHandle { get; set; }
-        /// <summary>The number a new job is saved under (from the TAN counter).</summary>
+        /// <summary>The number a new job is saved under.</summary>
         public int JobHandleNew { get; set; }
-        public short MandantenJahr { get; set; }
-        public DateTime Erfassungsdatum { get; set; }
-        public string Benutzer { get; set; } = string.Empty;
-        public string Standardtext { get; set; } = string.Empty;
+        public short MandantenJahr { get => Belegjahr; set => Belegjahr = value; }
         public string Memo { get; set; } = string.Empty;
-        public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
+        public DateTime Belegdatum { get; }
+        public short Belegjahr { get; private set; }
+        public DateTime Erfassungsdatum { get; set; }
+        public string Benutzer { get; set; }
+        public string Standardtext { get; set; }
+        internal bool Saved { get; set; }
 
-        /// <summary>Writes the job row once; JobHandle becomes JobHandleNew.</summary>
+        public Renlarex.OfficeLine.Shared.ApplicationStateInfo Errors { get; } = new Renlarex.OfficeLine.Shared.ApplicationStateInfo();
+
+        /// <summary>Writes the job row now (a booking saved later joins it).</summary>
         public bool SaveJob()
         {
-            if (JobHandle == 0) JobHandle = JobHandleNew != 0 ? JobHandleNew : _mandant.MainDevice.GetTan("ELBELORLagerplatzbuchungenJobs", _mandant.Id);
-            var conn = _mandant.MainDevice.GenericConnection;
-            if (conn.Lookup.RowExists("Job", "ELBELORLagerplatzbuchungenJobs", "Mandant = " + _mandant.Id + " AND Job = " + JobHandle)) return true;
-            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungenJobs (Mandant, Job, Jahr, Erfassungsdatum, Benutzer, Standardtext, Memo) "
-                                                 + "VALUES (@man, @job, @jahr, @datum, @benutzer, @text, @memo)");
-            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
-            cmd.AppendInParameter("job", typeof(int), JobHandle);
-            cmd.AppendInParameter("jahr", typeof(short), MandantenJahr);
-            cmd.AppendInParameter("datum", typeof(DateTime), Erfassungsdatum);
-            cmd.AppendInParameter("benutzer", typeof(string), Benutzer);
-            cmd.AppendInParameter("text", typeof(string), Standardtext);
-            cmd.AppendInParameter("memo", typeof(string), Memo);
-            cmd.ExecuteNonQuery();
-            return true;
+            try { EnsureSaved(); return true; }
+            catch (Exception ex) { Errors.AppendError(25020, ex.Message); return false; }
         }
 
-        /// <summary>Takes back every booking of the job (stock restored) and deletes the job.</summary>
+        /// <summary>Takes the job back: its bookings are undone and its row deleted.</summary>
         public bool DeleteJob()
         {
             var job = JobHandle != 0 ? JobHandle : JobHandleNew;
             if (job == 0) return true;
-            var conn = _mandant.MainDevice.GenericConnection;
+            var conn = _man.MainDevice.GenericConnection;
             var ids = new System.Collections.Generic.List<int>();
-            using (var r = conn.ExecuteReader("SELECT BuchungsID FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + _mandant.Id + " AND JobID = " + job))
+            using (var r = conn.ExecuteReader("SELECT BuchungsID FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + _man.Id + " AND Job = " + job))
                 while (r.Read()) ids.Add(Convert.ToInt32(r.GetValue(0)));
-            foreach (var id in ids) LagerplatzBuchung.Undo(_mandant, id);
-            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungenJobs WHERE Mandant = " + _mandant.Id + " AND Job = " + job);
+            foreach (var id in ids) LagerplatzBuchung.Undo(_man, id);
+            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungenJobs WHERE Mandant = " + _man.Id + " AND Job = " + job);
             return true;
+        }
+
+        internal void EnsureSaved()
+        {
+            if (Saved) return;
+            var conn = _man.MainDevice.GenericConnection;
+            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungenJobs (Mandant, Job, Erfassungsdatum, Belegjahr, Benutzer, Standardtext) VALUES (@Mandant, @Job, @Erfassungsdatum, @Belegjahr, @Benutzer, @Standardtext)");
+            cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
+            cmd.AppendInParameter("Job", typeof(int), JobHandle);
+            cmd.AppendInParameter("Erfassungsdatum", typeof(DateTime), Erfassungsdatum);
+            cmd.AppendInParameter("Belegjahr", typeof(short), Belegjahr);
+            cmd.AppendInParameter("Benutzer", typeof(string), Benutzer);
+            cmd.AppendInParameter("Standardtext", typeof(string), Standardtext);
+            cmd.ExecuteNonQuery();
+            Saved = true;
         }
     }
 }

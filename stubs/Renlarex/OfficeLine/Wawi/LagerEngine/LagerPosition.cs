@@ -1,7 +1,5 @@
-// Stand-in for the Renlarex host: one stock position of a booking or document position, a bin with quantity,
-// batches and serial numbers (Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition).
-using System;
-
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition: a quantity on one storage bin
+// (PlatzHandle = ELBELORLagerplaetze.PlatzID) with its batches and serial numbers.
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class LagerPosition
@@ -10,8 +8,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public string Kurzbezeichnung { get; set; } = string.Empty;
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
-        public decimal Bestand { get; set; }
         public string Text { get; set; } = string.Empty;
+        public decimal Bestand { get; set; }
         /// <summary>The booking writes the stock at once instead of through the batch run.</summary>
         public bool BestandBuchen { get; set; }
         public int LagerbuchungHandle { get; set; }

@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.Lagerbewegungsart: a stock movement type of
-// the company (ELBELORLagerbewegungsarten); Wirkung -1 is an issue, 1 a receipt, 0 a transfer between bins.
+// the company (ELBELORLagerbewegungsarten); Bestandswirkung -1 is an issue, 1 a receipt, 0 a transfer between bins.
 using System;
 using Renlarex.OfficeLine.Engine;
 
@@ -8,7 +8,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
     public class Lagerbewegungsart
     {
         private readonly Mandant _man;
-        private string _bewegungsart = string.Empty;
+        private string _bewegungsart;
 
         /// <summary>A movement type given by its code only (no lookup).</summary>
         public Lagerbewegungsart() { }
@@ -18,7 +18,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             _man = man;
         }
 
-        /// <summary>Setting the code reads the movement type's row (with a company); an unknown code leaves Wirkung 0 and Bezeichnung empty.</summary>
+        /// <summary>Setting the code reads the movement type's row; an unknown code leaves Wirkung 0 and Bezeichnung empty.</summary>
         public string Bewegungsart
         {
             get => _bewegungsart;
@@ -27,7 +27,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 _bewegungsart = value;
                 if (_man == null) return;
                 var where = "Mandant = " + _man.Id + " AND Bewegungsart = '" + (value ?? string.Empty).Replace("'", "''") + "'";
-                Wirkung = _man.MainDevice.Lookup.GetInt16("Wirkung", "ELBELORLagerbewegungsarten", where);
+                Wirkung = _man.MainDevice.Lookup.GetInt16("Bestandswirkung", "ELBELORLagerbewegungsarten", where);
                 Bezeichnung = _man.MainDevice.Lookup.GetString("Bezeichnung", "ELBELORLagerbewegungsarten", where);
                 Existiert = _man.MainDevice.Lookup.RowExists("Bewegungsart", "ELBELORLagerbewegungsarten", where);
             }

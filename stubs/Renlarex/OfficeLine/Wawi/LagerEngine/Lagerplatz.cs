@@ -1,5 +1,5 @@
-// Stand-in for the Renlarex host: a storage bin and the stock of one article on it
-// (Renlarex.OfficeLine.Wawi.LagerEngine.Lagerplatz).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.Lagerplatz: a storage bin
+// (ELBELORLagerplaetze.PlatzID) as the source or target of a stock booking.
 using System;
 using Renlarex.OfficeLine.Engine;
 
@@ -7,16 +7,17 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class Lagerplatz
     {
-        private readonly Mandant _mandant;
+        private readonly Mandant _man;
 
-        public Lagerplatz(Mandant mandant, DateTime datum)
+        public Lagerplatz(Mandant man, DateTime applikationsDatum)
         {
-            _mandant = mandant;
-            Datum = datum;
+            _man = man;
+            ApplikationsDatum = applikationsDatum;
         }
 
-        public DateTime Datum { get; }
+        public DateTime ApplikationsDatum { get; }
         public int PlatzHandle { get; set; }
+        public DateTime Datum => ApplikationsDatum;
         public string Artikelnummer { get; private set; }
         public int AuspraegungsHandle { get; private set; }
         /// <summary>The article's stock on this bin after GetBestandArtikel.</summary>
@@ -26,10 +27,14 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         {
             Artikelnummer = artikelnummer;
             AuspraegungsHandle = auspraegungsHandle;
-            Bestand = _mandant.MainDevice.Lookup.Sum("Bestand", "ELBELORLagerplatzbestaende",
-                "Mandant = " + _mandant.Id + " AND PlatzID = " + PlatzHandle + " AND Artikelnummer = " + Renlarex.Core.Tools.SqlStrings.ToSqlString(artikelnummer)
+            Bestand = _man.MainDevice.Lookup.Sum("Bestand", "ELBELORLagerplatzbestaende",
+                "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle + " AND Artikelnummer = " + Renlarex.Core.Tools.SqlStrings.ToSqlString(artikelnummer)
                 + " AND AuspraegungID = " + auspraegungsHandle);
             return true;
         }
+
+        public string Kurzbezeichnung => _man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
+
+        public string Lagerkennung => _man.MainDevice.Lookup.GetString("Lagerkennung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
     }
 }

@@ -1,7 +1,5 @@
-// Stand-in for the Renlarex host: a serial number entry of a stock position
-// (Renlarex.OfficeLine.Wawi.LagerEngine.SeriennummernEintrag).
-using System;
-
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.SeriennummernEintrag: one serial number on a
+// stock position.
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class SeriennummernEintrag

@@ -1,5 +1,5 @@
-// Stand-in for the Renlarex host: the serial number entries of a stock position
-// (Renlarex.OfficeLine.Wawi.LagerEngine.SeriennummernEintragCollection).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.SeriennummernEintragCollection: the serial
+// numbers of a stock position.
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine

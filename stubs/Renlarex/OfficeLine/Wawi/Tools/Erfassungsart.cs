@@ -1,10 +1,9 @@
-// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Wawi.Tools.Erfassungsart: sales or purchasing side of a
-// document (ELBELOR…Belege).
+// Stand-in for the Renlarex host: Erfassungsart (Renlarex.OfficeLine.Wawi.Tools).
 namespace Renlarex.OfficeLine.Wawi.Tools
 {
     public enum Erfassungsart
     {
-        Verkauf = 0,
-        Einkauf = 1
+        Verkauf = 4000,
+        Einkauf = 4100,
     }
 }
