@@ -29,11 +29,11 @@ INSERT INTO ELBELORLagerplaetze (Mandant, PlatzID, Lagerkennung, Dimension1, Dim
 GO
 INSERT INTO ELBELORLagerplaetze (Mandant, PlatzID, Lagerkennung, Dimension1, Dimension2, Dimension3, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (1, 201, 'SP', 0, 0, 0, 'SP', 'Sperrlager Basis', 0)
 GO
-INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Wirkung) VALUES (1, 'ZU', 'Zugang', 1)
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'ZU', 'Zugang', 1)
 GO
-INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Wirkung) VALUES (1, 'AB', 'Abgang', -1)
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'AB', 'Abgang', -1)
 GO
-INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Wirkung) VALUES (1, 'UM', 'Umbuchung', 0)
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'UM', 'Umbuchung', 0)
 GO
 INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 900, 103, 'B-200', 0, 30)
 GO
