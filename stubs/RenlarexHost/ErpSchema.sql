@@ -1051,3 +1051,293 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+
+-- 188 RenlarexOfficeLinePpsRueckmeldun (production feedback engine) and its host stand-ins (stock bookings, shift calendar)
+ALTER TABLE ELBELORPpsRueckmeldungen ADD BatchID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Arbeitsplatznummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Mitarbeiternummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Werkzeugnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstEinmalPreis smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstRuesten smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstEnde smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumZeitStart datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumZeitEnde datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Schwund decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD MengeGut decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD PlatzID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD LagerjobID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD LagerbuchID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Text varchar(4000) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD RueckmeldungIDVerursacher int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Status int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Meldung varchar(4000) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Lieferant varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenBetrieb decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenBetrieb decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenRuestenGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenBetriebGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenRuestenGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenBetriebGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstEinzelpreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstGesamtpreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD EinzelpreisManuell decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD WKZ varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Stillstandnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Zusatzkosten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Pause decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstPausenabzug smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Projekt varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstManuell smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Arbeitsplatzanteil decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Lohnanteil decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Referenz varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD UserErstellt varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD UserGeaendert varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumErstellt datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumGeaendert datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD StatusBatch smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD UnterRmAuto smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstVerursacherManuell smallint NULL
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenLager (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    BatchID int NOT NULL,
+    SplitIndex smallint NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(19,6) NULL,
+    MengeLPGebucht decimal(19,6) NULL,
+    LagerbuchungID int NULL,
+    KZBestandBuchen smallint NULL
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenChargen (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    BatchID int NOT NULL,
+    SplitIndex smallint NULL,
+    PlatzID int NULL,
+    Charge varchar(255) NULL,
+    BestandsID int NULL,
+    Menge decimal(19,6) NULL,
+    MengeLPGebucht decimal(19,6) NULL,
+    KZBestandBuchen smallint NULL
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenSerienNr (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    BatchID int NOT NULL,
+    SplitIndex smallint NULL,
+    PlatzID int NULL,
+    Seriennummer varchar(255) NOT NULL,
+    BelIDFa int NULL,
+    Projekt varchar(255) NULL,
+    KZBestandBuchen smallint NULL
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenSplit (
+    Mandant smallint NOT NULL,
+    RueckmeldungsID int NOT NULL,
+    BatchID int NOT NULL,
+    SplitIndex smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Menge decimal(19,6) NULL,
+    Einzelpreis decimal(19,6) NULL,
+    LagerJobID int NULL,
+    LagerbuchID int NULL
+)
+GO
+CREATE VIEW KHKppsRueckmeldungen AS SELECT * FROM ELBELORPpsRueckmeldungen
+GO
+CREATE TRIGGER KHKppsRueckmeldungen_Delete INSTEAD OF DELETE ON KHKppsRueckmeldungen BEGIN DELETE FROM ELBELORPpsRueckmeldungen WHERE RueckmeldungID = OLD.RueckmeldungID; END
+GO
+CREATE VIEW KHKppsRueckmeldungenSerienNr AS SELECT * FROM ELBELORPpsRueckmeldungenSerienNr
+GO
+CREATE TRIGGER KHKppsRueckmeldungenSerienNr_Delete INSTEAD OF DELETE ON KHKppsRueckmeldungenSerienNr BEGIN DELETE FROM ELBELORPpsRueckmeldungenSerienNr WHERE Mandant = OLD.Mandant AND RueckmeldungID = OLD.RueckmeldungID AND BatchID = OLD.BatchID AND Seriennummer = OLD.Seriennummer; END
+GO
+CREATE VIEW KHKppsRueckmeldungenChargen AS SELECT * FROM ELBELORPpsRueckmeldungenChargen
+GO
+CREATE TRIGGER KHKppsRueckmeldungenChargen_Delete INSTEAD OF DELETE ON KHKppsRueckmeldungenChargen BEGIN DELETE FROM ELBELORPpsRueckmeldungenChargen WHERE Mandant = OLD.Mandant AND RueckmeldungID = OLD.RueckmeldungID AND BatchID = OLD.BatchID AND ISNULL(Charge, '') = ISNULL(OLD.Charge, ''); END
+GO
+CREATE VIEW KHKPPSFaBelege AS SELECT * FROM ELBELORPpsFaBelege
+GO
+CREATE VIEW KHKPPSFaBelegePositionen AS SELECT * FROM ELBELORPpsFaBelegePositionen
+GO
+CREATE VIEW KHKppsArbeitsplaetze AS SELECT * FROM ELBELORPpsArbeitsplaetze
+GO
+CREATE TABLE ELBELORPpsFaBelegeBedarfVerursacher (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    RueckmeldungID int NULL,
+    BatchID int NULL,
+    Verursachertyp smallint NULL,
+    VerursacherID int NULL,
+    VerursacherSubID int NULL,
+    ReferenzID int NULL,
+    MengeBasis decimal(19,6) NULL,
+    MengeLager decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELORPpsStatArtikel (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    Datum datetime NULL,
+    Periode int NULL,
+    Menge decimal(19,6) NULL,
+    Projekt varchar(255) NULL
+)
+GO
+CREATE TABLE ELBELORPpsWerkzeuge (
+    Mandant smallint NOT NULL,
+    Werkzeugnummer varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    KalkulatorischeKosten decimal(19,6) NULL,
+    IstKalkKostenProStueck smallint NULL,
+    StueckzahlProduziert decimal(19,6) NULL,
+    ZeitProduziert decimal(19,6) NULL,
+    ZeitProduziertText varchar(255) NULL,
+    PRIMARY KEY (Mandant, Werkzeugnummer)
+)
+GO
+CREATE TABLE ELBELORPpsRessourcenbelegung (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    BelPosID int NULL,
+    BelAGPosID int NULL,
+    Ressourcetyp varchar(255) NULL,
+    Ressourcenummer varchar(255) NULL,
+    Starttermin datetime NULL,
+    Endtermin datetime NULL
+)
+GO
+CREATE TABLE ELBELORDispoArtikel (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Type smallint NULL,
+    BelPosID int NULL,
+    BelPosStID int NULL,
+    Menge decimal(19,6) NULL,
+    Liefertermin datetime NULL,
+    Lieferwoche int NULL,
+    Lieferant varchar(255) NULL,
+    Materialteileart varchar(255) NULL,
+    Projektnummer varchar(255) NULL
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungenJobs (
+    Mandant smallint NOT NULL,
+    Job int NOT NULL,
+    Jahr smallint NULL,
+    Erfassungsdatum datetime NULL,
+    Benutzer varchar(255) NULL,
+    Standardtext varchar(255) NULL,
+    Memo varchar(max) NULL,
+    PRIMARY KEY (Mandant, Job)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungen (
+    Mandant smallint NOT NULL,
+    BuchungsID int NOT NULL,
+    JobID int NULL,
+    Jahr smallint NULL,
+    Bewegungsart varchar(255) NULL,
+    Bewegungsdatum datetime NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    PlatzIDQuelle int NULL,
+    PlatzIDZiel int NULL,
+    Charge varchar(255) NULL,
+    MengeBasis decimal(19,6) NULL,
+    MengeLager decimal(19,6) NULL,
+    Einstandspreis decimal(19,6) NULL,
+    Referenz varchar(255) NULL,
+    PRIMARY KEY (Mandant, BuchungsID)
+)
+GO
+ALTER TABLE ELBELORMitarbeiter ADD Pausenabzug smallint NULL
+GO
+ALTER TABLE ELBELORMitarbeiter ADD Schichtplannummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORMitarbeiter ADD KostensatzRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORMitarbeiter ADD KostensatzBetrieb decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD Pausenabzug smallint NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD Schichtplannummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD KostensatzRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD KostensatzBetrieb decimal(19,6) NULL
+GO
+CREATE TABLE ELBELORPpsSchichtplanTage (
+    Mandant smallint NOT NULL,
+    Schichtplannummer varchar(255) NOT NULL,
+    Datum datetime NOT NULL,
+    Schichtmodell varchar(255) NULL,
+    PRIMARY KEY (Mandant, Schichtplannummer, Datum)
+)
+GO
+CREATE TABLE ELBELORPpsSchichtmodellPausen (
+    Mandant smallint NOT NULL,
+    Schichtmodell varchar(255) NOT NULL,
+    PausenStart varchar(255) NOT NULL,
+    PausenEnde varchar(255) NULL,
+    PRIMARY KEY (Mandant, Schichtmodell, PausenStart)
+)
+GO

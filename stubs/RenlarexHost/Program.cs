@@ -1,7 +1,7 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
 //                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
-//                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
+//                | invoke <Namespace.Type.Method> [.Property=value]... [arg]... | sql <statement>
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -205,7 +205,43 @@ namespace RenlarexHost
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
-            throw new ArgumentException("no static method " + args[0] + " taking " + values.Count + " argument(s)");
+            return InvokeInstance(man, type, args[0].Substring(dot + 1), values);
+        }
+
+        /// <summary>Calls a public instance method on a new object of the type, as the host's screens use the engine objects:
+        /// made with a constructor taking the Mandant (else the parameterless one), Init(Mandant) called when it has one,
+        /// arguments ".Property=value" set before the call, the other arguments given to the method in order; then the result,
+        /// the object's Errors and its public properties are printed.</summary>
+        private static int InvokeInstance(Mandant man, Type type, string method, List<string> values)
+        {
+            var sets = values.Where(v => v.StartsWith(".", StringComparison.Ordinal) && v.Contains("=")).ToList();
+            var plain = values.Where(v => !sets.Contains(v)).ToList();
+            var m = type.GetMethods(BindingFlags.Public | BindingFlags.Instance).Where(x => x.Name.Equals(method, StringComparison.OrdinalIgnoreCase))
+                        .FirstOrDefault(x => x.GetParameters().Count(p => !p.IsOptional && !IsHostParameter(p.ParameterType)) <= plain.Count
+                                             && x.GetParameters().Count(p => !IsHostParameter(p.ParameterType)) >= plain.Count)
+                    ?? throw new ArgumentException("no method " + type.FullName + "." + method + " taking " + plain.Count + " argument(s)");
+            var ctor = type.GetConstructor(new[] { typeof(Mandant) });
+            var obj = ctor != null ? ctor.Invoke(new object[] { man }) : Activator.CreateInstance(type);
+            var init = type.GetMethod("Init", new[] { typeof(Mandant) });
+            if (init != null && ctor == null) init.Invoke(obj, new object[] { man });
+            foreach (var kv in Pairs(sets.Select(v => v.Substring(1))))
+            {
+                var pi = type.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(type.Name + " has no property " + kv.Key);
+                pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+            }
+            var errors = new ApplicationStateInfo();
+            int next = 0;
+            var call = m.GetParameters().Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                                                     : next < plain.Count ? Convert(plain[next++], p.ParameterType) : p.DefaultValue).ToArray();
+            var result = m.Invoke(obj, call);
+            Console.WriteLine(type.FullName + "." + m.Name + " = " + Show(result));
+            var own = type.GetProperty("Errors", BindingFlags.Public | BindingFlags.Instance)?.GetValue(obj) as ApplicationStateInfo;
+            foreach (var list in new[] { errors, own }.Where(l => l != null && l.Count > 0))
+                Console.WriteLine("Errors:\n" + string.Join("\n", list.Select(i => i.Number + " " + i.Severity + ": " + i.Description)));
+            Console.WriteLine(type.Name + " {" + string.Join(", ", type.GetProperties(BindingFlags.Public | BindingFlags.Instance)
+                .Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsPrimitive || p.PropertyType == typeof(string) || p.PropertyType == typeof(decimal) || p.PropertyType == typeof(DateTime)))
+                .Select(p => { try { return p.Name + "=" + Show(p.GetValue(obj)); } catch (Exception e) { return p.Name + "=(" + e.GetType().Name + ")"; } })) + "}");
+            return 0;
         }
 
         private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)

@@ -117,7 +117,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             var id = ConversionHelper.ToInt32(conn.Lookup.GetValue("BestandsID", "ELBELORLagerplatzbestaende", where));
             if (id == 0)
             {
-                id = mandant.MainDevice.GetTan("ELBELORLagerplatzbestaende", mandant.Id);
+                id = ConversionHelper.ToInt32(conn.ExecuteScalar("SELECT ISNULL(MAX(BestandsID), 0) + 1 FROM ELBELORLagerplatzbestaende WHERE Mandant = " + mandant.Id));
                 var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) "
                                                      + "VALUES (@man, @id, @platz, @artikel, @auspraegung, @charge, 0)");
                 ins.AppendInParameter("man", typeof(short), mandant.Id);
