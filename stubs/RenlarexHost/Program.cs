@@ -210,16 +210,18 @@ namespace RenlarexHost
 
         /// <summary>Calls a public instance method on a new object of the type, as the host's screens use the engine objects:
         /// made with a constructor taking the Mandant (else the parameterless one), Init(Mandant) called when it has one,
-        /// arguments ".Property=value" set before the call, the other arguments given to the method in order; then the result,
-        /// the object's Errors and its public properties are printed.</summary>
+        /// arguments ".Property=value" set before the call, the other arguments given to the method in order ("+ Method arg..."
+        /// calls a further method on the same object); then each result, the object's Errors and its public properties are printed.</summary>
         private static int InvokeInstance(Mandant man, Type type, string method, List<string> values)
         {
             var sets = values.Where(v => v.StartsWith(".", StringComparison.Ordinal) && v.Contains("=")).ToList();
-            var plain = values.Where(v => !sets.Contains(v)).ToList();
-            var m = type.GetMethods(BindingFlags.Public | BindingFlags.Instance).Where(x => x.Name.Equals(method, StringComparison.OrdinalIgnoreCase))
-                        .FirstOrDefault(x => x.GetParameters().Count(p => !p.IsOptional && !IsHostParameter(p.ParameterType)) <= plain.Count
-                                             && x.GetParameters().Count(p => !IsHostParameter(p.ParameterType)) >= plain.Count)
-                    ?? throw new ArgumentException("no method " + type.FullName + "." + method + " taking " + plain.Count + " argument(s)");
+            var rest = values.Where(v => !sets.Contains(v)).ToList();
+            // "+ Method arg..." calls a further method on the same object afterwards
+            var calls = new List<KeyValuePair<string, List<string>>> { new KeyValuePair<string, List<string>>(method, new List<string>()) };
+            foreach (var v in rest)
+                if (v == "+") calls.Add(new KeyValuePair<string, List<string>>(null, new List<string>()));
+                else if (calls.Last().Key == null) calls[calls.Count - 1] = new KeyValuePair<string, List<string>>(v, calls.Last().Value);
+                else calls.Last().Value.Add(v);
             var ctor = type.GetConstructor(new[] { typeof(Mandant) });
             var obj = ctor != null ? ctor.Invoke(new object[] { man }) : Activator.CreateInstance(type);
             var init = type.GetMethod("Init", new[] { typeof(Mandant) });
@@ -229,6 +231,19 @@ namespace RenlarexHost
                 var pi = type.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(type.Name + " has no property " + kv.Key);
                 pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
             }
+            foreach (var c in calls) CallOn(man, type, obj, c.Key, c.Value);
+            Console.WriteLine(type.Name + " {" + string.Join(", ", type.GetProperties(BindingFlags.Public | BindingFlags.Instance)
+                .Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsPrimitive || p.PropertyType == typeof(string) || p.PropertyType == typeof(decimal) || p.PropertyType == typeof(DateTime)))
+                .Select(p => { try { return p.Name + "=" + Show(p.GetValue(obj)); } catch (Exception e) { return p.Name + "=(" + e.GetType().Name + ")"; } })) + "}");
+            return 0;
+        }
+
+        private static void CallOn(Mandant man, Type type, object obj, string method, List<string> plain)
+        {
+            var m = type.GetMethods(BindingFlags.Public | BindingFlags.Instance).Where(x => x.Name.Equals(method, StringComparison.OrdinalIgnoreCase))
+                        .FirstOrDefault(x => x.GetParameters().Count(p => !p.IsOptional && !IsHostParameter(p.ParameterType)) <= plain.Count
+                                             && x.GetParameters().Count(p => !IsHostParameter(p.ParameterType)) >= plain.Count)
+                    ?? throw new ArgumentException("no method " + type.FullName + "." + method + " taking " + plain.Count + " argument(s)");
             var errors = new ApplicationStateInfo();
             int next = 0;
             var call = m.GetParameters().Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
@@ -238,10 +253,6 @@ namespace RenlarexHost
             var own = type.GetProperty("Errors", BindingFlags.Public | BindingFlags.Instance)?.GetValue(obj) as ApplicationStateInfo;
             foreach (var list in new[] { errors, own }.Where(l => l != null && l.Count > 0))
                 Console.WriteLine("Errors:\n" + string.Join("\n", list.Select(i => i.Number + " " + i.Severity + ": " + i.Description)));
-            Console.WriteLine(type.Name + " {" + string.Join(", ", type.GetProperties(BindingFlags.Public | BindingFlags.Instance)
-                .Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsPrimitive || p.PropertyType == typeof(string) || p.PropertyType == typeof(decimal) || p.PropertyType == typeof(DateTime)))
-                .Select(p => { try { return p.Name + "=" + Show(p.GetValue(obj)); } catch (Exception e) { return p.Name + "=(" + e.GetType().Name + ")"; } })) + "}");
-            return 0;
         }
 
         private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)

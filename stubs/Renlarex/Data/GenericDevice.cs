@@ -264,6 +264,7 @@ namespace Renlarex.OfficeLine.Data
         public GenericReader(IDataReader r) { _r = r; }
         public bool HasRows => !(_r is DbDataReader d) || d.HasRows;
         private object V(string name) => _r[name];
+        public bool IsDBNull(string name) => Renlarex.Core.Tools.ConversionHelper.IsNullValue(V(name));
         public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(V(name));
         public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(V(name));
         public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(V(name));

@@ -17,5 +17,6 @@ namespace Renlarex.OfficeLine.Data
         bool GetDBBoolean(string name);
         DateTime? GetNullableDateTime(string name);
         decimal? GetNullableDecimal(string name);
+        bool IsDBNull(string name);
     }
 }

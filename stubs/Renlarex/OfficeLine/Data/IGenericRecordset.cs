@@ -127,6 +127,8 @@ namespace Renlarex.OfficeLine.Data
         public DateTime? GetNullableDateTime(string name) { var v = V(name); return ConversionHelper.IsNullValue(v) ? (DateTime?)null : ConversionHelper.ToDateTime(v); }
         public decimal? GetNullableDecimal(string name) { var v = V(name); return ConversionHelper.IsNullValue(v) ? (decimal?)null : ConversionHelper.ToDecimal(v); }
 
+        public bool IsDBNull(string name) => ConversionHelper.IsNullValue(V(name));
+
         public void Dispose() { }
     }
 }
