@@ -233,8 +233,9 @@ namespace RenlarexHost
             }
             foreach (var c in calls) CallOn(man, type, obj, c.Key, c.Value);
             Console.WriteLine(type.Name + " {" + string.Join(", ", type.GetProperties(BindingFlags.Public | BindingFlags.Instance)
-                .Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsPrimitive || p.PropertyType == typeof(string) || p.PropertyType == typeof(decimal) || p.PropertyType == typeof(DateTime)))
-                .Select(p => { try { return p.Name + "=" + Show(p.GetValue(obj)); } catch (Exception e) { return p.Name + "=(" + e.GetType().Name + ")"; } })) + "}");
+                .Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsPrimitive || p.PropertyType == typeof(string) || p.PropertyType == typeof(decimal) || p.PropertyType == typeof(DateTime)
+                            || typeof(ICollection).IsAssignableFrom(p.PropertyType)))
+                .Select(p => { try { var v = p.GetValue(obj); return p.Name + "=" + (v is ICollection c ? "[" + c.Count + " items]" : Show(v)); } catch (Exception e) { return p.Name + "=(" + e.GetType().Name + ")"; } })) + "}");
             return 0;
         }
 
