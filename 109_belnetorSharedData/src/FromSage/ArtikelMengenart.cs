@@ -24,9 +24,11 @@ namespace belnetor.Shared.FromSage
         VpMenge = Verpackungsmenge,
         Verpackungseinheit = Verpackungsmenge,
         Verpackungsmengeneinheit = Verpackungsmenge,
+        Verpackungseinheitmengeneinheit = Verpackungsmenge,
         Lagermenge = 3,
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
-        Lagermengeneinheit = Lagermenge
+        Lagermengeneinheit = Lagermenge,
+        Bestandseinheit = Lagermenge
     }
 }

@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
 using System.Globalization;
+using System.Linq;
 using System.Text;
 using SqlServerStandIn;
 
@@ -60,6 +61,7 @@ namespace Renlarex.OfficeLine.Data
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
         public GenericLookup Lookup => GenericConnection.Lookup;
+        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this);
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;
 
@@ -111,11 +113,14 @@ namespace Renlarex.OfficeLine.Data
         int ExecuteNonQuery();
         IGenericReader ExecuteReader();
         object ExecuteScalar();
+        /// <summary>The command text with each @parameter replaced by its value as a SQL literal.</summary>
+        string DynamicSql { get; }
     }
 
     public interface IGenericReader : IDataReader, IGenericRecord
     {
         bool HasRows { get; }
+        object GetValue(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -204,10 +209,9 @@ namespace Renlarex.OfficeLine.Data
         public object ExecuteScalar(string sql) => NewCommand(sql).ExecuteScalar();
         public object ExecuteScalar(IGenericCommand cmd) => cmd.DbCommand.ExecuteScalar();
 
-        /// <summary>Reads the rows of <paramref name="sql"/> into a record set with a cursor; Update writes changed
-        /// fields back to the table of the FROM clause.</summary>
-        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(this, sql);
-        public IGenericRecordset OpenRecordset(string sql, bool readOnly) => new GenericRecordset(this, sql);
+        /// <summary>A recordset over the rows of the query, positioned on the first row.</summary>
+        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(this, NewCommand(sql));
+        public IGenericRecordset OpenRecordset(string sql, bool readOnly) => OpenRecordset(sql);
 
         public void Dispose()
         {
@@ -256,6 +260,29 @@ namespace Renlarex.OfficeLine.Data
         public int ExecuteNonQuery() => DbCommand.ExecuteNonQuery();
         public IGenericReader ExecuteReader() => new GenericReader(DbCommand.ExecuteReader());
         public object ExecuteScalar() => DbCommand.ExecuteScalar();
+
+        public string DynamicSql
+        {
+            get
+            {
+                var sql = _cmd.CommandText;
+                var ps = new List<IDataParameter>();
+                foreach (IDataParameter p in _cmd.Parameters) ps.Add(p);
+                // longest names first, so @Mandant does not eat into @MandantNeu
+                foreach (var p in ps.OrderByDescending(x => x.ParameterName.Length))
+                    sql = System.Text.RegularExpressions.Regex.Replace(sql, "@" + p.ParameterName.TrimStart('@') + "\\b", m => SqlLiteral(p.Value), System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+                return sql;
+            }
+        }
+
+        internal static string SqlLiteral(object v)
+        {
+            if (v == null || v is DBNull) return "NULL";
+            if (v is string s) return "'" + s.Replace("'", "''") + "'";
+            if (v is DateTime d) return "'" + d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+            if (v is bool b) return b ? "-1" : "0";
+            return Convert.ToString(v, CultureInfo.InvariantCulture);
+        }
     }
 
     internal sealed class GenericReader : IGenericReader
@@ -304,6 +331,7 @@ namespace Renlarex.OfficeLine.Data
         public DataTable GetSchemaTable() => _r.GetSchemaTable();
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
+        public object GetValue(string name) => _r[name];
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();
@@ -329,6 +357,11 @@ namespace Renlarex.OfficeLine.Data
             return v is DBNull ? null : v;
         }
 
+        /// <summary>The value, or <paramref name="defaultValue"/> when there is no row or it is NULL.</summary>
+        public object GetValue(string field, string table, string where, object defaultValue) => GetValue(field, table, where) ?? defaultValue;
+        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where, defaultValue));
+        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where, defaultValue));
+
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 
         public int RowCount(string field, string table, string where)
@@ -346,8 +379,6 @@ namespace Renlarex.OfficeLine.Data
         public DateTime GetDateTime(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where));
 
         // With a default: the value when no row (or NULL) is found.
-        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where) ?? defaultValue);
-        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where) ?? defaultValue);
         public short GetInt16(string field, string table, string where, short defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where) ?? defaultValue);
         public bool GetBoolean(string field, string table, string where, bool defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where) ?? defaultValue);
         public decimal GetDecimal(string field, string table, string where, decimal defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where) ?? defaultValue);

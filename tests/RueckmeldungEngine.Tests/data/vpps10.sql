@@ -11,7 +11,10 @@ DELETE FROM ELBELORLagerplaetze WHERE Mandant = 1 AND PlatzID IN (1, 2);
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt)
 VALUES (1, 1, 'HL', 'HL-01', 'Hauptlager 01', 0), (2, 1, 'PR', 'PR-01', 'Produktion 01', 0);
 DELETE FROM ELBELORLagerplatzbestaende WHERE Mandant = 1;
-INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 1, 1, 'M-200', 0, '', 100);
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 1001, 1, 'M-200', 0, '', 100);
+-- the movement types production books: ZF receipt from production, EF withdrawal for production
+DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart IN ('ZF', 'EF');
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'ZF', 'Zugang Fertigung', 1), (1, 'EF', 'Entnahme Fertigung', -1);
 DELETE FROM ELBELORPpsArbeitsplaetze WHERE Mandant = 1;
 INSERT INTO ELBELORPpsArbeitsplaetze (Arbeitsplatznummer, Mandant, Bezeichnung1, Matchcode, Aktiv, Pausenabzug, KostensatzRuesten, KostensatzBetrieb) VALUES ('AP1', 1, 'Montage', 'MONTAGE', -1, 0, 40, 60);
 DELETE FROM ELBELORMitarbeiter WHERE Mandant = 1 AND Nummer = 'M1';

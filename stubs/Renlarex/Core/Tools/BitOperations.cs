@@ -1,10 +1,11 @@
-// Stand-in for the Renlarex host: bit flags in integer status fields (Renlarex.Core.Tools.BitOperations).
-using System;
-
+// Stand-in for the Renlarex host type Renlarex.Core.Tools.BitOperations: flag tests on integer fields.
 namespace Renlarex.Core.Tools
 {
     public static class BitOperations
     {
+        /// <summary>True when every bit of flag is set in value.</summary>
+        public static bool IsTrue(long value, long flag) => (value & flag) == flag && flag != 0;
+
         /// <summary>The value with the bits of <paramref name="bit"/> set (or cleared).</summary>
         public static int SetBit(int value, int bit, bool set) => set ? value | bit : value & ~bit;
     }

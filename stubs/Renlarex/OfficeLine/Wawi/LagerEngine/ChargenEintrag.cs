@@ -1,7 +1,5 @@
-// Stand-in for the Renlarex host: a batch entry of a stock position, batch number and quantity
-// (Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag).
-using System;
-
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag: one batch and its quantity
+// on a stock position (stock row BestandsHandle).
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class ChargenEintrag
@@ -9,5 +7,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public string Charge { get; set; } = string.Empty;
         public decimal Menge { get; set; }
         public int BestandsHandle { get; set; }
+        public System.DateTime? Verfallsdatum { get; set; }
+        public string Langtext { get; set; }
+
+        public ChargenEintrag Clone() => (ChargenEintrag)MemberwiseClone();
     }
 }

@@ -1,62 +1,34 @@
-// Stand-in for the Renlarex host: the stock positions of a document position or booking, in order, optionally
-// keyed (Renlarex.OfficeLine.Wawi.LagerEngine.LagerPositionCollection).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerPositionCollection: the bins of a
+// booking or feedback (an optional key as in the host's keyed collection: Add(item, key), Contains/Remove/Item by key).
 using System;
-using System.Collections;
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
-    public class LagerPositionCollection : IEnumerable<LagerPosition>
+    public class LagerPositionCollection : List<LagerPosition>
     {
-        private readonly List<LagerPosition> _items = new List<LagerPosition>();
-        private readonly List<string> _keys = new List<string>();
-
-        public int Count => _items.Count;
-
-        /// <summary>By position, counted from 0.</summary>
-        public LagerPosition this[int index] => _items[index];
-        public LagerPosition this[string key] => _items[IndexOf(key)];
-
-        private int IndexOf(string key)
-        {
-            var i = _keys.FindIndex(k => string.Equals(k, key, StringComparison.OrdinalIgnoreCase));
-            if (i < 0) throw new ArgumentException("No stock position with key " + key);
-            return i;
-        }
-
-        public void Add(LagerPosition item) => Add(item, null);
+        private readonly Dictionary<string, LagerPosition> _keys = new Dictionary<string, LagerPosition>(StringComparer.OrdinalIgnoreCase);
 
         /// <summary>A key already in the collection is refused, as in a keyed collection.</summary>
         public void Add(LagerPosition item, string key)
         {
-            if (key != null && _keys.Exists(k => string.Equals(k, key, StringComparison.OrdinalIgnoreCase)))
-                throw new ArgumentException("Key already in the collection: " + key);
-            _items.Add(item);
-            _keys.Add(key);
+            if (key != null)
+            {
+                if (Contains(key)) throw new ArgumentException("Key already in the collection: " + key);
+                _keys[key] = item;
+            }
+            Add(item);
         }
 
-        public bool Contains(string key) => _keys.Exists(k => string.Equals(k, key, StringComparison.OrdinalIgnoreCase));
+        public bool Contains(string key) => key != null && _keys.TryGetValue(key, out var item) && Contains(item);
+
+        public LagerPosition this[string key] => Contains(key) ? _keys[key] : throw new ArgumentException("No stock position with key " + key);
 
         public void Remove(string key)
         {
-            var i = IndexOf(key);
-            _items.RemoveAt(i);
-            _keys.RemoveAt(i);
+            var item = this[key];
+            _keys.Remove(key);
+            Remove(item);
         }
-
-        public void Remove(int index)
-        {
-            _items.RemoveAt(index);
-            _keys.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            _items.Clear();
-            _keys.Clear();
-        }
-
-        public IEnumerator<LagerPosition> GetEnumerator() => _items.GetEnumerator();
-        IEnumerator IEnumerable.GetEnumerator() => _items.GetEnumerator();
     }
 }

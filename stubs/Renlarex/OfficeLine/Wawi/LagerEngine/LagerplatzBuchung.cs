@@ -1,178 +1,227 @@
-// Stand-in for the Renlarex host: one stock movement from a source bin and/or to a target bin, stored in
-// ELBELORLagerplatzbuchungen, the stock in ELBELORLagerplatzbestaende (and ...SerienNr)
-// (Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung; Lagerbewegungsart is its movement type).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung: one stock booking of an
+// article on storage bins. Save books it in the company database: an issue lowers the stock row of
+// (source bin, article, variant) in ELBELORLagerplatzbestaende, a receipt raises the one of the target bin, a transfer
+// does both; batches go to ELBELORLagerplatzbestaendeChargen, serial numbers to ELBELORLagerplatzbestaendeSerienNr,
+// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle (or the BuchungsHandleNew
+// the caller drew). Validate checks a booking (and books it at once when asked); Undo takes a saved booking back.
 using System;
-using System.Collections.Generic;
-using Renlarex.Core.Tools;
+using System.Globalization;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
-    public class LagerplatzBuchung
+    public class LagerplatzBuchung : Data<LagerplatzBuchung>
     {
-        private readonly Mandant _mandant;
-        private Lagerplatz _quelle;
-        private Lagerplatz _ziel;
+        private readonly Mandant _man;
 
-        public LagerplatzBuchung(Mandant mandant, DateTime datum, short mandantenJahr, bool readOnly)
+        public LagerplatzBuchung(Mandant man, DateTime applikationsDatum, short mandantenJahr)
         {
-            _mandant = mandant;
-            Bewegungsdatum = datum.Date;
+            _man = man;
+            ApplikationsDatum = applikationsDatum;
             MandantenJahr = mandantenJahr;
+            Bewegungsdatum = applikationsDatum;
         }
 
-        public short MandantenJahr { get; set; }
-        public Lagerbewegungsart Lagerbewegungsart { get; } = new Lagerbewegungsart();
-        public string Artikelnummer { get; set; } = string.Empty;
-        public int AuspraegungsHandle { get; set; }
-        public DateTime Bewegungsdatum { get; set; }
+        public LagerplatzBuchung(Mandant man, DateTime applikationsDatum, short mandantenJahr, bool readOnly) : this(man, applikationsDatum, mandantenJahr)
+        {
+            Lagerbewegungsart = new Lagerbewegungsart(man, applikationsDatum);
+        }
+
+        public DateTime ApplikationsDatum { get; }
+        /// <summary>The number the booking is saved under when the caller draws it beforehand.</summary>
         public int BuchungsHandleNew { get; set; }
+        public LagerPosition LagerPosition { get; set; }
+        /// <summary>The central movement log is left out for this booking (the stand-in keeps no such log).</summary>
+        public bool LagerBewegungsProtokollDeactivate { get; set; }
+        public bool IstGespeichert { get; private set; }
+        public short MandantenJahr { get; }
+        public Lagerbewegungsart Lagerbewegungsart { get; set; }
+        public string Bewegungsart { get; set; }
+        public int BuchungsHandle { get; set; }
+        public string Referenz { get; set; }
+        public string Memo { get; set; }
+        public DateTime Bewegungsdatum { get; set; }
+        public string Artikelnummer { get; set; }
+        public int AuspraegungsHandle { get; set; }
         public decimal MengeBasis { get; set; }
         public decimal MengeLager { get; set; }
         public decimal Einstandspreis { get; set; }
-        public string Referenz { get; set; } = string.Empty;
-        public bool ChargenPflichtigkeit { get; set; }
+        public decimal Einzelpreis { get; set; }
+        public decimal MittlererEKPreis { get; set; }
         public bool SerienNummernPflichtigkeit { get; set; }
-        public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
         public SeriennummernEintragCollection SerienNummernCollection { get; set; } = new SeriennummernEintragCollection();
-        public LagerPosition LagerPosition { get; set; }
-        public bool LagerBewegungsProtokollDeactivate { get; set; }
-        public bool IstGespeichert { get; private set; }
+        public bool ChargenPflichtigkeit { get; set; }
+        public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
+        public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
+        public ParameterBag GarritixProperties { get; } = new ParameterBag();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
+        public Message Message { get; set; }
 
-        /// <summary>Checks the movement: article, bins, quantity, batches and serial numbers, and on a withdrawal
-        /// the stock of the source bin. With <paramref name="bestandBuchen"/> a valid movement is booked at once.</summary>
-        public bool Validate(Lagerplatz quelle, Lagerplatz ziel, bool jobCleared, bool nurPruefen, bool bestandBuchen)
+        /// <summary>
+        /// Books the movement. False with Errors filled when the article or a needed bin is unknown, or an issue
+        /// finds too little stock (the engine's question 42710 "Bestand reicht nicht" may be answered Yes by a
+        /// Message handler, or by trotzWarnungSpeichern, to book below zero).
+        /// </summary>
+        public bool Save(Lagerplatz herkunft, Lagerplatz ziel, LagerJob lagerJob, bool trotzWarnungSpeichern, bool mitDispo, bool mitTransaktion, bool mitGarritix, bool nurPruefen)
         {
-            _quelle = quelle;
-            _ziel = ziel;
             Errors.Clear();
-            var platzQuelle = quelle?.PlatzHandle ?? 0;
-            var platzZiel = ziel?.PlatzHandle ?? 0;
-            if (!_mandant.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer)))
-                Errors.AppendError(7001, "Artikel " + Artikelnummer + " ist nicht vorhanden.");
-            if (platzQuelle == 0 && platzZiel == 0)
-                Errors.AppendError(7002, "Kein Lagerplatz angegeben.");
-            if (MengeBasis == 0)
-                Errors.AppendError(7003, "Die Menge ist 0.");
-            if (ChargenPflichtigkeit && (ChargenCollection == null || ChargenCollection.Count == 0))
-                Errors.AppendError(7004, "Artikel " + Artikelnummer + " ist chargenpflichtig: keine Charge angegeben.");
-            if (SerienNummernPflichtigkeit && (SerienNummernCollection == null || SerienNummernCollection.Count != Math.Abs(Math.Truncate(MengeBasis))))
-                Errors.AppendError(7005, "Artikel " + Artikelnummer + " ist seriennummernpflichtig: die Zahl der Seriennummern passt nicht zur Menge.");
-            if (platzQuelle != 0 && Errors.Count == 0)
+            var art = Lagerbewegungsart ?? new Lagerbewegungsart(_man, ApplikationsDatum) { Bewegungsart = Bewegungsart };
+            if (!art.Existiert) Errors.AppendError(25020, "Lagerbewegungsart '" + art.Bewegungsart + "' ist nicht vorhanden.");
+            if (!_man.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _man.Id + " AND Artikelnummer = " + Quote(Artikelnummer)))
+                Errors.AppendError(25020, "Artikel '" + Artikelnummer + "' ist nicht vorhanden.");
+            bool abgang = art.IstAbgang || art.IstUmbuchung, zugang = art.IstZugang || art.IstUmbuchung;
+            if (abgang && !PlatzExists(herkunft)) Errors.AppendError(25020, "Herkunftslagerplatz fehlt oder ist nicht vorhanden.");
+            if (zugang && !PlatzExists(ziel)) Errors.AppendError(25020, "Ziellagerplatz fehlt oder ist nicht vorhanden.");
+            if (Errors.NumberOfErrors > 0) return false;
+
+            if (abgang && !trotzWarnungSpeichern)
             {
-                quelle.GetBestandArtikel(Artikelnummer, AuspraegungsHandle);
-                if (quelle.Bestand < MengeBasis)
-                    Errors.AppendError(7006, "Bestand auf Lagerplatz " + platzQuelle + " reicht nicht (" + quelle.Bestand + " < " + MengeBasis + ").");
+                var bestand = _man.MainDevice.Lookup.GetDecimal("Bestand", "ELBELORLagerplatzbestaende", BestandWhere(herkunft.PlatzHandle));
+                if (bestand < MengeLager)
+                {
+                    var text = string.Format(CultureInfo.InvariantCulture, "Bestand von '{0}' auf Platz {1} reicht nicht ({2} < {3}). Trotzdem buchen?", Artikelnummer, herkunft.PlatzHandle, bestand, MengeLager);
+                    var answer = Message?.DoMessageBox(42710, text, 7) ?? 7;
+                    if (answer != 6)
+                    {
+                        Errors.AppendError(25020, text);
+                        return false;
+                    }
+                }
             }
-            if (Errors.Count > 0) return false;
-            if (bestandBuchen && !nurPruefen) Save(null);
-            return true;
-        }
+            if (nurPruefen) return true;
 
-        /// <summary>Writes the movement and changes the stock of both bins.</summary>
-        public bool Save(LagerJob job) => Save(job, _quelle, _ziel);
-
-        public bool Save(LagerJob job, Lagerplatz quelle, Lagerplatz ziel)
-        {
-            if (IstGespeichert) return true;
-            if (BuchungsHandleNew == 0) BuchungsHandleNew = _mandant.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _mandant.Id);
-            var platzQuelle = quelle?.PlatzHandle ?? 0;
-            var platzZiel = ziel?.PlatzHandle ?? 0;
-            var charge = ChargenPflichtigkeit && ChargenCollection != null && ChargenCollection.Count > 0 ? ChargenCollection[0].Charge : string.Empty;
-            var conn = _mandant.MainDevice.GenericConnection;
-            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, JobID, Jahr, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, "
-                                                 + "PlatzIDQuelle, PlatzIDZiel, Charge, MengeBasis, MengeLager, Einstandspreis, Referenz) "
-                                                 + "VALUES (@man, @id, @job, @jahr, @art, @datum, @artikel, @auspraegung, @quelle, @ziel, @charge, @basis, @lager, @ek, @ref)");
-            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
-            cmd.AppendInParameter("id", typeof(int), BuchungsHandleNew);
-            cmd.AppendInParameter("job", typeof(int), job == null ? 0 : (job.JobHandle != 0 ? job.JobHandle : job.JobHandleNew));
-            cmd.AppendInParameter("jahr", typeof(short), MandantenJahr);
-            cmd.AppendInParameter("art", typeof(string), Lagerbewegungsart.Bewegungsart);
-            cmd.AppendInParameter("datum", typeof(DateTime), Bewegungsdatum);
-            cmd.AppendInParameter("artikel", typeof(string), Artikelnummer);
-            cmd.AppendInParameter("auspraegung", typeof(int), AuspraegungsHandle);
-            cmd.AppendInParameter("quelle", typeof(int), platzQuelle);
-            cmd.AppendInParameter("ziel", typeof(int), platzZiel);
-            cmd.AppendInParameter("charge", typeof(string), charge);
-            cmd.AppendInParameter("basis", typeof(decimal), MengeBasis);
-            cmd.AppendInParameter("lager", typeof(decimal), MengeLager);
-            cmd.AppendInParameter("ek", typeof(decimal), Einstandspreis);
-            cmd.AppendInParameter("ref", typeof(string), Referenz);
-            cmd.ExecuteNonQuery();
-            var serien = SerienNummernPflichtigkeit ? SerienNummernCollection : null;
-            if (platzQuelle != 0) BestandAendern(_mandant, platzQuelle, Artikelnummer, AuspraegungsHandle, charge, -MengeBasis, serien);
-            if (platzZiel != 0) BestandAendern(_mandant, platzZiel, Artikelnummer, AuspraegungsHandle, charge, MengeBasis, serien);
-            IstGespeichert = true;
-            return true;
-        }
-
-        internal static void BestandAendern(Mandant mandant, int platz, string artikel, int auspraegung, string charge, decimal menge, IEnumerable<SeriennummernEintrag> serien)
-        {
-            var conn = mandant.MainDevice.GenericConnection;
-            var where = "Mandant = " + mandant.Id + " AND PlatzID = " + platz + " AND Artikelnummer = " + SqlStrings.ToSqlString(artikel)
-                        + " AND AuspraegungID = " + auspraegung + " AND ISNULL(Charge, '') = " + SqlStrings.ToSqlString(charge ?? string.Empty);
-            var id = ConversionHelper.ToInt32(conn.Lookup.GetValue("BestandsID", "ELBELORLagerplatzbestaende", where));
-            if (id == 0)
+            var conn = _man.MainDevice.GenericConnection;
+            conn.BeginTransaction();
+            try
             {
-                id = ConversionHelper.ToInt32(conn.ExecuteScalar("SELECT ISNULL(MAX(BestandsID), 0) + 1 FROM ELBELORLagerplatzbestaende WHERE Mandant = " + mandant.Id));
-                var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) "
-                                                     + "VALUES (@man, @id, @platz, @artikel, @auspraegung, @charge, 0)");
-                ins.AppendInParameter("man", typeof(short), mandant.Id);
-                ins.AppendInParameter("id", typeof(int), id);
-                ins.AppendInParameter("platz", typeof(int), platz);
-                ins.AppendInParameter("artikel", typeof(string), artikel);
-                ins.AppendInParameter("auspraegung", typeof(int), auspraegung);
-                ins.AppendInParameter("charge", typeof(string), charge ?? string.Empty);
-                ins.ExecuteNonQuery();
+                if (abgang) Book(herkunft.PlatzHandle, -1);
+                if (zugang) Book(ziel.PlatzHandle, 1);
+                lagerJob?.EnsureSaved();
+                BuchungsHandle = BuchungsHandleNew != 0 ? BuchungsHandleNew : _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
+                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
+                    + "VALUES (@Mandant, @BuchungsID, @Job, @Bewegungsart, @Bestandswirkung, @Artikelnummer, @AuspraegungID, @HerkunftsLPKennung, @ZielLPKennung, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
+                cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
+                cmd.AppendInParameter("BuchungsID", typeof(int), BuchungsHandle);
+                cmd.AppendInParameter("Job", typeof(int), lagerJob?.JobHandle ?? 0);
+                cmd.AppendInParameter("Bestandswirkung", typeof(short), art.Wirkung);
+                cmd.AppendInParameter("Bewegungsart", typeof(string), art.Bewegungsart);
+                cmd.AppendInParameter("Artikelnummer", typeof(string), Artikelnummer);
+                cmd.AppendInParameter("AuspraegungID", typeof(int), AuspraegungsHandle);
+                cmd.AppendInParameter("HerkunftsLPKennung", typeof(int), abgang ? herkunft.PlatzHandle : 0);
+                cmd.AppendInParameter("ZielLPKennung", typeof(int), zugang ? ziel.PlatzHandle : 0);
+                cmd.AppendInParameter("MengeLager", typeof(decimal), MengeLager);
+                cmd.AppendInParameter("MengeBasis", typeof(decimal), MengeBasis);
+                cmd.AppendInParameter("Einstandspreis", typeof(decimal), Einstandspreis);
+                cmd.AppendInParameter("Einzelpreis", typeof(decimal), Einzelpreis);
+                cmd.AppendInParameter("Referenz", typeof(string), Referenz);
+                cmd.AppendInParameter("Memo", typeof(string), Memo);
+                cmd.AppendInParameter("Bewegungsdatum", typeof(DateTime), Bewegungsdatum);
+                cmd.AppendInParameter("Jahr", typeof(short), MandantenJahr);
+                cmd.AppendInParameter("Benutzer", typeof(string), _man.Benutzer.Name);
+                cmd.ExecuteNonQuery();
+                conn.CommitTransaction();
+                IstGespeichert = true;
+                return true;
             }
-            var upd = conn.CreateSqlStringCommand("UPDATE ELBELORLagerplatzbestaende SET Bestand = ISNULL(Bestand, 0) + @menge WHERE Mandant = @man AND BestandsID = @id");
-            upd.AppendInParameter("menge", typeof(decimal), menge);
-            upd.AppendInParameter("man", typeof(short), mandant.Id);
-            upd.AppendInParameter("id", typeof(int), id);
-            upd.ExecuteNonQuery();
-            if (serien == null) return;
-            foreach (var s in serien)
+            catch (Exception ex)
             {
-                var sn = conn.CreateSqlStringCommand(menge > 0
-                    ? "INSERT INTO ELBELORLagerplatzbestaendeSerienNr (Mandant, BestandsID, Seriennummer) VALUES (@man, @id, @sn)"
-                    : "DELETE FROM ELBELORLagerplatzbestaendeSerienNr WHERE Mandant = @man AND BestandsID = @id AND Seriennummer = @sn");
-                sn.AppendInParameter("man", typeof(short), mandant.Id);
-                sn.AppendInParameter("id", typeof(int), id);
-                sn.AppendInParameter("sn", typeof(string), s.Seriennummer);
-                sn.ExecuteNonQuery();
+                conn.RollbackTransaction();
+                BuchungsHandle = 0;
+                Errors.AppendError(25020, ex.Message);
+                return false;
             }
         }
 
-        /// <summary>Takes a saved movement back: the stock of its bins is restored and the row deleted.</summary>
-        internal static void Undo(Mandant mandant, int buchungsId)
+        /// <summary>Checks the booking on its bins (the stock only while the company forbids negative stock, setting 2);
+        /// with <paramref name="bestandBuchen"/> a valid booking is saved at once, else it waits for the batch run.</summary>
+        public bool Validate(Lagerplatz herkunft, Lagerplatz ziel, bool jobCleared, bool mitDispo, bool bestandBuchen)
+            => Save(herkunft, ziel, null, _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftLagerbestandNegativ != 2, mitDispo, true, false, !bestandBuchen);
+
+        /// <summary>Takes a saved booking back: the stock of its bins is restored and the row deleted.</summary>
+        internal static void Undo(Mandant man, int buchungsId)
         {
-            var conn = mandant.MainDevice.GenericConnection;
-            string artikel = null, charge = null;
-            int auspraegung = 0, quelle = 0, ziel = 0;
-            decimal menge = 0;
-            using (var r = conn.ExecuteReader("SELECT Artikelnummer, AuspraegungID, Charge, PlatzIDQuelle, PlatzIDZiel, MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Mandant = "
-                                              + mandant.Id + " AND BuchungsID = " + buchungsId))
+            var conn = man.MainDevice.GenericConnection;
+            string artikel;
+            int auspraegung, herkunft, ziel;
+            decimal menge;
+            using (var r = conn.ExecuteReader("SELECT Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager FROM ELBELORLagerplatzbuchungen WHERE Mandant = "
+                                              + man.Id + " AND BuchungsID = " + buchungsId))
             {
                 if (!r.Read()) return;
                 artikel = r.GetString("Artikelnummer");
                 auspraegung = r.GetInt32("AuspraegungID");
-                charge = r.GetString("Charge");
-                quelle = r.GetInt32("PlatzIDQuelle");
-                ziel = r.GetInt32("PlatzIDZiel");
-                menge = r.GetDecimal("MengeBasis");
+                herkunft = r.GetInt32("HerkunftsLPKennung");
+                ziel = r.GetInt32("ZielLPKennung");
+                menge = r.GetDecimal("MengeLager");
             }
-            if (quelle != 0) BestandAendern(mandant, quelle, artikel, auspraegung, charge, menge, null);
-            if (ziel != 0) BestandAendern(mandant, ziel, artikel, auspraegung, charge, -menge, null);
-            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + mandant.Id + " AND BuchungsID = " + buchungsId);
+            var back = new LagerplatzBuchung(man, DateTime.Today, 0) { Artikelnummer = artikel, AuspraegungsHandle = auspraegung, MengeLager = menge };
+            if (herkunft != 0) back.Book(herkunft, 1);
+            if (ziel != 0) back.Book(ziel, -1);
+            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + man.Id + " AND BuchungsID = " + buchungsId);
         }
-    }
 
-    /// <summary>The movement type of a stock movement (ZF receipt from production, EF withdrawal, ...).</summary>
-    public class Lagerbewegungsart
-    {
-        public string Bewegungsart { get; set; } = string.Empty;
+        bool Data<LagerplatzBuchung>.Save(ref Lagerplatz herkunft, ref Lagerplatz ziel, LagerJob lagerJob, bool trotzWarnungSpeichern, bool mitDispo, bool mitTransaktion, bool mitGarritix, bool nurPruefen)
+            => Save(herkunft, ziel, lagerJob, trotzWarnungSpeichern, mitDispo, mitTransaktion, mitGarritix, nurPruefen);
+
+        private static string Quote(string s) => "'" + (s ?? string.Empty).Replace("'", "''") + "'";
+
+        private bool PlatzExists(Lagerplatz platz)
+            => platz != null && platz.PlatzHandle > 0 && _man.MainDevice.Lookup.RowExists("PlatzID", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + platz.PlatzHandle);
+
+        private string BestandWhere(int platzId)
+            => "Mandant = " + _man.Id + " AND PlatzID = " + platzId + " AND Artikelnummer = " + Quote(Artikelnummer) + " AND AuspraegungID = " + AuspraegungsHandle;
+
+        private void Book(int platzId, int sign)
+        {
+            var conn = _man.MainDevice.GenericConnection;
+            var lookup = _man.MainDevice.Lookup;
+            var bestandsId = lookup.GetInt32("BestandsID", "ELBELORLagerplatzbestaende", BestandWhere(platzId));
+            if (bestandsId == 0)
+            {
+                bestandsId = _man.MainDevice.GetTan("ELBELORLagerplatzbestaende", _man.Id);
+                var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (@Mandant, @BestandsID, @PlatzID, @Artikelnummer, @AuspraegungID, 0)");
+                ins.AppendInParameter("Mandant", typeof(short), _man.Id);
+                ins.AppendInParameter("BestandsID", typeof(int), bestandsId);
+                ins.AppendInParameter("PlatzID", typeof(int), platzId);
+                ins.AppendInParameter("Artikelnummer", typeof(string), Artikelnummer);
+                ins.AppendInParameter("AuspraegungID", typeof(int), AuspraegungsHandle);
+                ins.ExecuteNonQuery();
+            }
+            var upd = conn.CreateSqlStringCommand("UPDATE ELBELORLagerplatzbestaende SET Bestand = ISNULL(Bestand, 0) + @Menge WHERE Mandant = @Mandant AND BestandsID = @BestandsID");
+            upd.AppendInParameter("Menge", typeof(decimal), sign * MengeLager);
+            upd.AppendInParameter("Mandant", typeof(short), _man.Id);
+            upd.AppendInParameter("BestandsID", typeof(int), bestandsId);
+            upd.ExecuteNonQuery();
+
+            if (ChargenPflichtigkeit && ChargenCollection != null)
+                foreach (var ch in ChargenCollection)
+                {
+                    var where = "Mandant = " + _man.Id + " AND BestandsID = " + bestandsId + " AND Charge = " + Quote(ch.Charge);
+                    var sql = lookup.RowExists("Charge", "ELBELORLagerplatzbestaendeChargen", where)
+                        ? "UPDATE ELBELORLagerplatzbestaendeChargen SET Menge = ISNULL(Menge, 0) + @Menge WHERE Mandant = @Mandant AND BestandsID = @BestandsID AND Charge = @Charge"
+                        : "INSERT INTO ELBELORLagerplatzbestaendeChargen (Mandant, BestandsID, Charge, Menge) VALUES (@Mandant, @BestandsID, @Charge, @Menge)";
+                    var c = conn.CreateSqlStringCommand(sql);
+                    c.AppendInParameter("Menge", typeof(decimal), sign * ch.Menge);
+                    c.AppendInParameter("Mandant", typeof(short), _man.Id);
+                    c.AppendInParameter("BestandsID", typeof(int), bestandsId);
+                    c.AppendInParameter("Charge", typeof(string), ch.Charge);
+                    c.ExecuteNonQuery();
+                    conn.CreateSqlStringCommand("DELETE FROM ELBELORLagerplatzbestaendeChargen WHERE " + where + " AND Menge = 0").ExecuteNonQuery();
+                }
+
+            if (SerienNummernPflichtigkeit && SerienNummernCollection != null)
+                foreach (var sn in SerienNummernCollection)
+                {
+                    var c = conn.CreateSqlStringCommand(sign > 0
+                        ? "INSERT INTO ELBELORLagerplatzbestaendeSerienNr (Mandant, BestandsID, Seriennummer) VALUES (@Mandant, @BestandsID, @Seriennummer)"
+                        : "DELETE FROM ELBELORLagerplatzbestaendeSerienNr WHERE Mandant = @Mandant AND BestandsID = @BestandsID AND Seriennummer = @Seriennummer");
+                    c.AppendInParameter("Mandant", typeof(short), _man.Id);
+                    c.AppendInParameter("BestandsID", typeof(int), bestandsId);
+                    c.AppendInParameter("Seriennummer", typeof(string), sn.Seriennummer);
+                    c.ExecuteNonQuery();
+                }
+        }
     }
 }
