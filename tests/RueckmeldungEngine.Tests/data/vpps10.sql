@@ -1,5 +1,5 @@
 -- VPPS-10 (188 production feedback engine): a production order FA 1001 for 10 x P-100 made from 2 x M-200 each
--- (material on bin HL-01, 100 in stock) and work place AP1; the product goes to bin PR-01.
+-- (material on bin HL-01, 100 in stock) and operation MONT at work place AP1; the product goes to bin PR-01.
 DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('P-100', 'M-200');
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, DezimalstellenBasis, Lagermengeneinheit, DezimalstellenLager, UmrechnungsFaktorLME, Lagerfuehrung, Lagerplatzzuordnung, Chargenpflicht, Nachweispflicht, PlatzID, Entnahmeverfahren, Aktiv, IstFertigungsartikel)
 VALUES ('P-100', 1, 'Produkt', 'PRODUKT', 'Stk', 2, 'Stk', 2, 1, -1, -1, 0, 0, 2, '', -1, -1),
@@ -27,7 +27,10 @@ VALUES (1001, 1, 0, 2026, 1001, 'P-100', 'Produkt', 'PRODUKT', 10, 10, 0, '2026-
 DELETE FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND BelID = 1001;
 INSERT INTO ELBELORPpsFaBelegePositionen (BelPosID, BelID, Mandant, Position, RessourceTyp, RessourceNummer, Matchcode, Menge, MengeNKS, Umrechnungsfaktor, IstEinmalmenge, Preis, Lagermengeneinheit, Sollmenge, Fertigungmenge, Istmenge, AuspraegungID, PlatzID, Materialteileart, Ruestzeittext, Stueckzeittext, Schwund, Schwundart, Leistungsgrad, Aktiv, Bedarfstermin)
 VALUES (2001, 1001, 1, 1, 'MA', 'M-200', 'MATERIAL', 2, 2, 1, 0, 1.5, 'Stk', 20, 20, 0, 0, 1, 'LA', '', '', 0, 'P', 100, -1, '2026-12-18'),
-       (2002, 1001, 1, 2, 'AP', 'AP1', 'MONTAGE', 1, 2, 1, 0, 0, 'Stk', 10, 10, 0, 0, 0, '', '0:30', '0:06', 0, 'P', 100, -1, '2026-12-18');
+       (2002, 1001, 1, 2, 'AG', 'MONT', 'MONTAGE', 1, 2, 1, 0, 0, 'Stk', 10, 10, 0, 0, 0, '', '0:30', '0:06', 0, 'P', 100, -1, '2026-12-18');
+DELETE FROM ELBELORPpsFaBelegeAGPositionen WHERE Mandant = 1 AND BelID = 1001;
+INSERT INTO ELBELORPpsFaBelegeAGPositionen (BelAGPosID, Mandant, BelID, BelPosID, Position, RessourceTypAG, RessourceNummerAg, Matchcode, Leistungsgrad)
+VALUES (4002, 1, 1001, 2002, 1, 1, 'AP1', 'MONTAGE', 100);
 -- FA 1002 (released): operation AG 3001 at work place AP1 consuming 1 x M-200 (position 3002) per unit, for the
 -- collective feedback (Sammelrueckmeldung) of work place AP1.
 DELETE FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID = 1002;

@@ -23,7 +23,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public int ArbeitsgangPositionsHandle { get; set; }
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }
-        /// <summary>0 machine (work place), 1 person (Konstanten.RessourcenListeTypKapazitaetsstellenArten).</summary>
+        /// <summary>1 machine (work place), 2 person (Konstanten.RessourcenListeTypKapazitaetsstellenArten).</summary>
         public short RessourceTypAG { get; set; }
         public string RessourceNummerAG { get; set; } = string.Empty;
         public decimal Leistungsgrad { get; set; }

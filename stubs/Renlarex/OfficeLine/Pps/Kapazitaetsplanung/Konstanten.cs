@@ -8,8 +8,9 @@ namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung
     {
         public enum RessourcenListeTypKapazitaetsstellenArten
         {
-            Masch = 0,
-            Pers = 1
+            // the values of ELBELORPpsFaBelegeAGPositionen.RessourceTypAG (1: work place, as the collective feedback selects)
+            Masch = 1,
+            Pers = 2
         }
     }
 }
