@@ -1,7 +1,7 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
 //                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
-//                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
+//                | invoke <Namespace.Type.Method> [.Property=value]... [arg]... [--then …] | sql <statement>
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -176,8 +176,9 @@ namespace RenlarexHost
         /// <summary>Results of the invokes of this run: $1, $2, … in later arguments.</summary>
         private static readonly List<object> Results = new List<object>();
 
-        /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order. Several invokes run in one company when
+        /// <summary>Calls a public static method (else an instance method on a new object of the type, see InvokeInstance): Mandant,
+        /// IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the open company's; the others take the
+        /// command-line arguments in order. Several invokes run in one company when
         /// separated by "--then"; an argument $n is the result of the n-th, [$1,$2] a list of results. The target may also be
         /// Namespace.Type.new (a constructor, host parameters filled the same way), $n.Member (an instance method or property
         /// of a result) or $n.Member=value (set a property or field). ByRef parameters are shown after the call.</summary>
@@ -246,10 +247,10 @@ namespace RenlarexHost
             }
             var candidates = member == "new" && instance == null
                 ? type.GetConstructors().Cast<MethodBase>()
-                : type.GetMethods(BindingFlags.Public | BindingFlags.Instance | (instance == null ? BindingFlags.Static : 0))
+                : type.GetMethods(instance == null ? BindingFlags.Public | BindingFlags.Static : BindingFlags.Public | BindingFlags.Instance)
                       .Where(m => string.Equals(m.Name, member, StringComparison.OrdinalIgnoreCase)).Cast<MethodBase>();
-            // fewer parameters first; of as many, the one whose typed parameters take the arguments, then static before instance
-            foreach (var m in candidates.OrderBy(m => m.GetParameters().Length).ThenByDescending(m => Fits(m, values)).ThenBy(m => m.IsStatic ? 0 : 1))
+            // fewer parameters first; of as many, the one whose typed parameters take the arguments
+            foreach (var m in candidates.OrderBy(m => m.GetParameters().Length).ThenByDescending(m => Fits(m, values)))
             {
                 var ps = m.GetParameters();
                 bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
@@ -268,8 +269,7 @@ namespace RenlarexHost
                 {
                     continue; // the arguments do not fit this overload: try the next one
                 }
-                // an instance method runs on the result named, or on a new object made with the type's parameterless constructor
-                var result = m is ConstructorInfo c ? c.Invoke(call) : m.Invoke(m.IsStatic ? null : instance ?? Activator.CreateInstance(type), call);
+                var result = m is ConstructorInfo c ? c.Invoke(call) : m.Invoke(m.IsStatic ? null : instance, call);
                 if (nested) return result;
                 Results.Add(result);
                 Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(result));
@@ -278,8 +278,59 @@ namespace RenlarexHost
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
+            // not a static method: an instance method on a new object of the type
+            if (instance == null && member != "new" && !nested) return InvokeInstance(man, type, member, values);
             throw new ArgumentException("no method " + target + " taking " + values.Count + " argument(s)");
         }
+
+        /// <summary>Calls a public instance method on a new object of the type, as the host's screens use the engine objects:
+        /// made with a constructor taking the Mandant (else the parameterless one), Init(Mandant) called when it has one,
+        /// arguments ".Property=value" set before the call, the other arguments given to the method in order ("+ Method arg..."
+        /// calls a further method on the same object); then each result, the object's Errors and its public properties are printed.</summary>
+        private static int InvokeInstance(Mandant man, Type type, string method, List<string> values)
+        {
+            var sets = values.Where(v => v.StartsWith(".", StringComparison.Ordinal) && v.Contains("=")).ToList();
+            var rest = values.Where(v => !sets.Contains(v)).ToList();
+            // "+ Method arg..." calls a further method on the same object afterwards
+            var calls = new List<KeyValuePair<string, List<string>>> { new KeyValuePair<string, List<string>>(method, new List<string>()) };
+            foreach (var v in rest)
+                if (v == "+") calls.Add(new KeyValuePair<string, List<string>>(null, new List<string>()));
+                else if (calls.Last().Key == null) calls[calls.Count - 1] = new KeyValuePair<string, List<string>>(v, calls.Last().Value);
+                else calls.Last().Value.Add(v);
+            var ctor = type.GetConstructor(new[] { typeof(Mandant) });
+            var obj = ctor != null ? ctor.Invoke(new object[] { man }) : Activator.CreateInstance(type);
+            var init = type.GetMethod("Init", new[] { typeof(Mandant) });
+            if (init != null && ctor == null) init.Invoke(obj, new object[] { man });
+            foreach (var kv in Pairs(sets.Select(v => v.Substring(1))))
+            {
+                var pi = type.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(type.Name + " has no property " + kv.Key);
+                pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+            }
+            foreach (var c in calls) CallOn(man, type, obj, c.Key, c.Value);
+            Console.WriteLine(type.Name + " {" + string.Join(", ", type.GetProperties(BindingFlags.Public | BindingFlags.Instance)
+                .Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsPrimitive || p.PropertyType == typeof(string) || p.PropertyType == typeof(decimal) || p.PropertyType == typeof(DateTime)
+                            || typeof(ICollection).IsAssignableFrom(p.PropertyType)))
+                .Select(p => { try { var v = p.GetValue(obj); return p.Name + "=" + (v is ICollection c ? "[" + c.Count + " items]" : Show(v)); } catch (Exception e) { return p.Name + "=(" + e.GetType().Name + ")"; } })) + "}");
+            return 0;
+        }
+
+        private static void CallOn(Mandant man, Type type, object obj, string method, List<string> plain)
+        {
+            var m = type.GetMethods(BindingFlags.Public | BindingFlags.Instance).Where(x => x.Name.Equals(method, StringComparison.OrdinalIgnoreCase))
+                        .FirstOrDefault(x => x.GetParameters().Count(p => !p.IsOptional && !IsHostParameter(p.ParameterType)) <= plain.Count
+                                             && x.GetParameters().Count(p => !IsHostParameter(p.ParameterType)) >= plain.Count)
+                    ?? throw new ArgumentException("no method " + type.FullName + "." + method + " taking " + plain.Count + " argument(s)");
+            var errors = new ApplicationStateInfo();
+            int next = 0;
+            var call = m.GetParameters().Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                                                     : next < plain.Count ? Convert(plain[next++], p.ParameterType) : p.DefaultValue).ToArray();
+            var result = m.Invoke(obj, call);
+            Console.WriteLine(type.FullName + "." + m.Name + " = " + Show(result));
+            var own = type.GetProperty("Errors", BindingFlags.Public | BindingFlags.Instance)?.GetValue(obj) as ApplicationStateInfo;
+            foreach (var list in new[] { errors, own }.Where(l => l != null && l.Count > 0))
+                Console.WriteLine("Errors:\n" + string.Join("\n", list.Select(i => i.Number + " " + i.Severity + ": " + i.Description)));
+        }
+
 
         private static object Result(string reference) => Results[int.Parse(reference.Substring(1), CultureInfo.InvariantCulture) - 1];
 

@@ -213,10 +213,9 @@ namespace Renlarex.OfficeLine.Data
         public object ExecuteScalar(string sql) => NewCommand(sql).ExecuteScalar();
         public object ExecuteScalar(IGenericCommand cmd) => cmd.DbCommand.ExecuteScalar();
 
-        /// <summary>Reads the rows of <paramref name="sql"/> into a record set with a cursor; Update writes changed
-        /// fields back to the table of the FROM clause.</summary>
-        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(this, sql);
-        public IGenericRecordset OpenRecordset(string sql, bool readOnly) => new GenericRecordset(this, sql);
+        /// <summary>A recordset over the rows of the query, positioned on the first row.</summary>
+        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(this, NewCommand(sql));
+        public IGenericRecordset OpenRecordset(string sql, bool readOnly) => OpenRecordset(sql);
 
         public void Dispose()
         {
@@ -296,6 +295,7 @@ namespace Renlarex.OfficeLine.Data
         public GenericReader(IDataReader r) { _r = r; }
         public bool HasRows => !(_r is DbDataReader d) || d.HasRows;
         private object V(string name) => _r[name];
+        public bool IsDBNull(string name) => Renlarex.Core.Tools.ConversionHelper.IsNullValue(V(name));
         public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(V(name));
         public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(V(name));
         public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(V(name));

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerJob: the stock job that groups the
 // bookings saved together (ELBELORLagerplatzbuchungenJobs). Its number is drawn when it is made; the row is written with its
-// first booking.
+// first booking. DeleteJob takes its bookings back.
 using System;
 using Renlarex.OfficeLine.Engine;
 
@@ -19,17 +19,21 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             JobHandle = man.MainDevice.GetTan("ELBELORLagerplatzbuchungenJobs", man.Id);
         }
 
-        public LagerJob() { }
+        public LagerJob(Mandant man, DateTime belegdatum, short belegjahr, bool readOnly) : this(man, belegdatum, belegjahr) { }
 
-        public LagerJob(Mandant man, DateTime datum, short mandantenJahr, bool readOnly) : this(man, datum, mandantenJahr) { }
-
+        /// <summary>Set to the number of an existing job to work on that job.</summary>
         public int JobHandle { get; set; }
-        /// <summary>The number a new job is saved under.</summary>
-        public int JobHandleNew { get; set; }
-        public short MandantenJahr { get => Belegjahr; set => Belegjahr = value; }
+
+        /// <summary>The number the job is saved under when the caller draws it: it becomes the job's number.</summary>
+        public int JobHandleNew
+        {
+            get => JobHandle;
+            set { if (value != 0 && !Saved) JobHandle = value; }
+        }
+
         public string Memo { get; set; } = string.Empty;
         public DateTime Belegdatum { get; }
-        public short Belegjahr { get; private set; }
+        public short Belegjahr { get; }
         public DateTime Erfassungsdatum { get; set; }
         public string Benutzer { get; set; }
         public string Standardtext { get; set; }
@@ -44,24 +48,33 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             catch (Exception ex) { Errors.AppendError(25020, ex.Message); return false; }
         }
 
-        /// <summary>Takes the job back: its bookings are undone and its row deleted.</summary>
+        /// <summary>Takes back every booking of the job (the bins' stock restored, the rows deleted) and deletes the job.</summary>
         public bool DeleteJob()
         {
-            var job = JobHandle != 0 ? JobHandle : JobHandleNew;
-            if (job == 0) return true;
-            var conn = _man.MainDevice.GenericConnection;
-            var ids = new System.Collections.Generic.List<int>();
-            using (var r = conn.ExecuteReader("SELECT BuchungsID FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + _man.Id + " AND Job = " + job))
-                while (r.Read()) ids.Add(Convert.ToInt32(r.GetValue(0)));
-            foreach (var id in ids) LagerplatzBuchung.Undo(_man, id);
-            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungenJobs WHERE Mandant = " + _man.Id + " AND Job = " + job);
-            return true;
+            try
+            {
+                var conn = _man.MainDevice.GenericConnection;
+                var ids = new System.Collections.Generic.List<int>();
+                using (var r = conn.ExecuteReader("SELECT BuchungsID FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + _man.Id + " AND Job = " + JobHandle))
+                    while (r.Read()) ids.Add(r.GetInt32("BuchungsID"));
+                foreach (var id in ids) LagerplatzBuchung.Undo(_man, id);
+                conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungenJobs WHERE Mandant = " + _man.Id + " AND Job = " + JobHandle);
+                Saved = false;
+                return true;
+            }
+            catch (Exception ex)
+            {
+                Errors.AppendError(25020, ex.Message);
+                return false;
+            }
         }
 
         internal void EnsureSaved()
         {
             if (Saved) return;
             var conn = _man.MainDevice.GenericConnection;
+            // a job already written (by an earlier save) is joined, not written again
+            if (conn.Lookup.RowExists("Job", "ELBELORLagerplatzbuchungenJobs", "Mandant = " + _man.Id + " AND Job = " + JobHandle)) { Saved = true; return; }
             var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungenJobs (Mandant, Job, Erfassungsdatum, Belegjahr, Benutzer, Standardtext) VALUES (@Mandant, @Job, @Erfassungsdatum, @Belegjahr, @Benutzer, @Standardtext)");
             cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
             cmd.AppendInParameter("Job", typeof(int), JobHandle);

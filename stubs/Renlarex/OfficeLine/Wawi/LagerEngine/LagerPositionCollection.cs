@@ -1,32 +1,34 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.LagerPositionCollection: the bins of a
-// booking or feedback (an optional key as in the host's keyed collection).
+// booking or feedback (an optional key as in the host's keyed collection: Add(item, key), Contains/Remove/Item by key).
+using System;
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class LagerPositionCollection : List<LagerPosition>
     {
-        private readonly Dictionary<string, LagerPosition> _keys = new Dictionary<string, LagerPosition>(System.StringComparer.OrdinalIgnoreCase);
+        private readonly Dictionary<string, LagerPosition> _keys = new Dictionary<string, LagerPosition>(StringComparer.OrdinalIgnoreCase);
 
         /// <summary>A key already in the collection is refused, as in a keyed collection.</summary>
         public void Add(LagerPosition item, string key)
         {
             if (key != null)
             {
-                if (Contains(key)) throw new System.ArgumentException("Key already in the collection: " + key);
+                if (Contains(key)) throw new ArgumentException("Key already in the collection: " + key);
                 _keys[key] = item;
             }
             Add(item);
         }
 
-        public bool Contains(string key) => _keys.TryGetValue(key, out var item) && base.Contains(item);
-        public LagerPosition this[string key] => Contains(key) ? _keys[key] : throw new System.ArgumentException("No stock position with key " + key);
+        public bool Contains(string key) => key != null && _keys.TryGetValue(key, out var item) && Contains(item);
+
+        public LagerPosition this[string key] => Contains(key) ? _keys[key] : throw new ArgumentException("No stock position with key " + key);
 
         public void Remove(string key)
         {
             var item = this[key];
             _keys.Remove(key);
-            base.Remove(item);
+            Remove(item);
         }
     }
 }

@@ -19,31 +19,24 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             _entries.Clear();
         }
 
-        public void Add(LagerJob job, LagerplatzBuchung buchung, Lagerplatz quelle, Lagerplatz ziel, bool gepruef, bool entnahmeVerfahren)
+        /// <summary>Collects a checked booking with its job and bins.</summary>
+        public void Add(LagerJob job, LagerplatzBuchung buchung, Lagerplatz herkunft, Lagerplatz ziel, bool geprueft, bool entnahmeVerfahren)
         {
             Lagerbuchungen.Add(buchung);
-            _entries[buchung] = Tuple.Create(job, quelle, ziel);
+            _entries[buchung] = Tuple.Create(job, herkunft, ziel);
         }
 
-        /// <summary>Saves every collected movement (each job once); false when one fails.</summary>
+        /// <summary>Saves every collected booking not saved yet (already checked, so without a second stock check);
+        /// false when one fails (its Errors tell why).</summary>
         public bool SaveBatch(bool a, bool b, bool c)
         {
             var ok = true;
-            var jobs = new HashSet<LagerJob>();
             foreach (var buchung in Lagerbuchungen)
             {
+                if (buchung.IstGespeichert) continue;
                 var e = _entries[buchung];
-                try
-                {
-                    if (e.Item1 != null && jobs.Add(e.Item1)) e.Item1.SaveJob();
-                    buchung.Save(e.Item1, e.Item2, e.Item3);
-                    if (buchung.Bewegungsdatum > LagerBewegungProtokollDatum) LagerBewegungProtokollDatum = buchung.Bewegungsdatum;
-                }
-                catch (Exception ex)
-                {
-                    buchung.Errors.AppendException(ex);
-                    ok = false;
-                }
+                if (!buchung.Save(e.Item2, e.Item3, e.Item1, true, false, true, false, false)) ok = false;
+                else if (buchung.Bewegungsdatum > LagerBewegungProtokollDatum) LagerBewegungProtokollDatum = buchung.Bewegungsdatum;
             }
             return ok;
         }

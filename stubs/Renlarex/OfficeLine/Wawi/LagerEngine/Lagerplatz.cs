@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.Lagerplatz: a storage bin
-// (ELBELORLagerplaetze.PlatzID) as the source or target of a stock booking.
+// (ELBELORLagerplaetze.PlatzID) as the source or target of a stock booking, and an article's stock on it.
 using System;
 using Renlarex.OfficeLine.Engine;
 
@@ -17,12 +17,15 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 
         public DateTime ApplikationsDatum { get; }
         public int PlatzHandle { get; set; }
-        public DateTime Datum => ApplikationsDatum;
+
+        public string Kurzbezeichnung => _man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
+
         public string Artikelnummer { get; private set; }
         public int AuspraegungsHandle { get; private set; }
         /// <summary>The article's stock on this bin after GetBestandArtikel.</summary>
         public decimal Bestand { get; private set; }
 
+        /// <summary>Reads the stock of the article variant on this bin (all batches).</summary>
         public bool GetBestandArtikel(string artikelnummer, int auspraegungsHandle)
         {
             Artikelnummer = artikelnummer;
@@ -32,8 +35,6 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 + " AND AuspraegungID = " + auspraegungsHandle);
             return true;
         }
-
-        public string Kurzbezeichnung => _man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
 
         public string Lagerkennung => _man.MainDevice.Lookup.GetString("Lagerkennung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
     }

@@ -2,11 +2,9 @@
 // article on storage bins. Save books it in the company database: an issue lowers the stock row of
 // (source bin, article, variant) in ELBELORLagerplatzbestaende, a receipt raises the one of the target bin, a transfer
 // does both; batches go to ELBELORLagerplatzbestaendeChargen, serial numbers to ELBELORLagerplatzbestaendeSerienNr,
-// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle. Validate / Save(job, …) book
-// as 188 calls them: the stock row of (bin, article, variant, batch) changes by MengeBasis.
+// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle (or the BuchungsHandleNew
+// the caller drew). Validate checks a booking (and books it at once when asked); Undo takes a saved booking back.
 using System;
-using System.Collections.Generic;
-using Renlarex.Core.Tools;
 using System.Globalization;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
@@ -26,23 +24,20 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             Bewegungsdatum = applikationsDatum;
         }
 
-        /// <summary>A booking as 188 makes it: the movement type is set through Lagerbewegungsart.Bewegungsart.</summary>
-        public LagerplatzBuchung(Mandant man, DateTime datum, short mandantenJahr, bool readOnly) : this(man, datum, mandantenJahr)
+        public LagerplatzBuchung(Mandant man, DateTime applikationsDatum, short mandantenJahr, bool readOnly) : this(man, applikationsDatum, mandantenJahr)
         {
-            Bewegungsdatum = datum.Date;
-            Lagerbewegungsart = new Lagerbewegungsart(man, datum);
+            Lagerbewegungsart = new Lagerbewegungsart(man, applikationsDatum);
         }
 
-        private Lagerplatz _quelle;
-        private Lagerplatz _ziel;
-
         public DateTime ApplikationsDatum { get; }
-        public short MandantenJahr { get; set; }
-        public Lagerbewegungsart Lagerbewegungsart { get; set; }
+        /// <summary>The number the booking is saved under when the caller draws it beforehand.</summary>
         public int BuchungsHandleNew { get; set; }
         public LagerPosition LagerPosition { get; set; }
+        /// <summary>The central movement log is left out for this booking (the stand-in keeps no such log).</summary>
         public bool LagerBewegungsProtokollDeactivate { get; set; }
         public bool IstGespeichert { get; private set; }
+        public short MandantenJahr { get; }
+        public Lagerbewegungsart Lagerbewegungsart { get; set; }
         public string Bewegungsart { get; set; }
         public int BuchungsHandle { get; set; }
         public string Referenz { get; set; }
@@ -104,7 +99,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 if (abgang) Book(herkunft.PlatzHandle, -1);
                 if (zugang) Book(ziel.PlatzHandle, 1);
                 lagerJob?.EnsureSaved();
-                BuchungsHandle = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
+                BuchungsHandle = BuchungsHandleNew != 0 ? BuchungsHandleNew : _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
                 var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
                     + "VALUES (@Mandant, @BuchungsID, @Job, @Bewegungsart, @Bestandswirkung, @Artikelnummer, @AuspraegungID, @HerkunftsLPKennung, @ZielLPKennung, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
                 cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
@@ -127,6 +122,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 cmd.AppendInParameter("Benutzer", typeof(string), _man.Benutzer.Name);
                 cmd.ExecuteNonQuery();
                 conn.CommitTransaction();
+                IstGespeichert = true;
                 return true;
             }
             catch (Exception ex)
@@ -136,6 +132,34 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 Errors.AppendError(25020, ex.Message);
                 return false;
             }
+        }
+
+        /// <summary>Checks the booking on its bins (the stock only while the company forbids negative stock, setting 2);
+        /// with <paramref name="bestandBuchen"/> a valid booking is saved at once, else it waits for the batch run.</summary>
+        public bool Validate(Lagerplatz herkunft, Lagerplatz ziel, bool jobCleared, bool mitDispo, bool bestandBuchen)
+            => Save(herkunft, ziel, null, _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftLagerbestandNegativ != 2, mitDispo, true, false, !bestandBuchen);
+
+        /// <summary>Takes a saved booking back: the stock of its bins is restored and the row deleted.</summary>
+        internal static void Undo(Mandant man, int buchungsId)
+        {
+            var conn = man.MainDevice.GenericConnection;
+            string artikel;
+            int auspraegung, herkunft, ziel;
+            decimal menge;
+            using (var r = conn.ExecuteReader("SELECT Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager FROM ELBELORLagerplatzbuchungen WHERE Mandant = "
+                                              + man.Id + " AND BuchungsID = " + buchungsId))
+            {
+                if (!r.Read()) return;
+                artikel = r.GetString("Artikelnummer");
+                auspraegung = r.GetInt32("AuspraegungID");
+                herkunft = r.GetInt32("HerkunftsLPKennung");
+                ziel = r.GetInt32("ZielLPKennung");
+                menge = r.GetDecimal("MengeLager");
+            }
+            var back = new LagerplatzBuchung(man, DateTime.Today, 0) { Artikelnummer = artikel, AuspraegungsHandle = auspraegung, MengeLager = menge };
+            if (herkunft != 0) back.Book(herkunft, 1);
+            if (ziel != 0) back.Book(ziel, -1);
+            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + man.Id + " AND BuchungsID = " + buchungsId);
         }
 
         bool Data<LagerplatzBuchung>.Save(ref Lagerplatz herkunft, ref Lagerplatz ziel, LagerJob lagerJob, bool trotzWarnungSpeichern, bool mitDispo, bool mitTransaktion, bool mitGarritix, bool nurPruefen)
@@ -198,132 +222,6 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                     c.AppendInParameter("Seriennummer", typeof(string), sn.Seriennummer);
                     c.ExecuteNonQuery();
                 }
-        }
-
-        /// <summary>Checks the movement: article, bins, quantity, batches and serial numbers, and on a withdrawal
-        /// the stock of the source bin. With <paramref name="bestandBuchen"/> a valid movement is booked at once.</summary>
-        public bool Validate(Lagerplatz quelle, Lagerplatz ziel, bool jobCleared, bool nurPruefen, bool bestandBuchen)
-        {
-            _quelle = quelle;
-            _ziel = ziel;
-            Errors.Clear();
-            var platzQuelle = quelle?.PlatzHandle ?? 0;
-            var platzZiel = ziel?.PlatzHandle ?? 0;
-            if (!_man.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _man.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer)))
-                Errors.AppendError(7001, "Artikel " + Artikelnummer + " ist nicht vorhanden.");
-            if (platzQuelle == 0 && platzZiel == 0)
-                Errors.AppendError(7002, "Kein Lagerplatz angegeben.");
-            if (MengeBasis == 0)
-                Errors.AppendError(7003, "Die Menge ist 0.");
-            if (ChargenPflichtigkeit && (ChargenCollection == null || ChargenCollection.Count == 0))
-                Errors.AppendError(7004, "Artikel " + Artikelnummer + " ist chargenpflichtig: keine Charge angegeben.");
-            if (SerienNummernPflichtigkeit && (SerienNummernCollection == null || SerienNummernCollection.Count != Math.Abs(Math.Truncate(MengeBasis))))
-                Errors.AppendError(7005, "Artikel " + Artikelnummer + " ist seriennummernpflichtig: die Zahl der Seriennummern passt nicht zur Menge.");
-            if (platzQuelle != 0 && Errors.Count == 0)
-            {
-                quelle.GetBestandArtikel(Artikelnummer, AuspraegungsHandle);
-                if (quelle.Bestand < MengeBasis)
-                    Errors.AppendError(7006, "Bestand auf Lagerplatz " + platzQuelle + " reicht nicht (" + quelle.Bestand + " < " + MengeBasis + ").");
-            }
-            if (Errors.Count > 0) return false;
-            if (bestandBuchen && !nurPruefen) Save(null);
-            return true;
-        }
-
-        /// <summary>Writes the movement and changes the stock of both bins.</summary>
-        public bool Save(LagerJob job) => Save(job, _quelle, _ziel);
-
-        public bool Save(LagerJob job, Lagerplatz quelle, Lagerplatz ziel)
-        {
-            if (IstGespeichert) return true;
-            if (BuchungsHandleNew == 0) BuchungsHandleNew = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
-            var platzQuelle = quelle?.PlatzHandle ?? 0;
-            var platzZiel = ziel?.PlatzHandle ?? 0;
-            var charge = ChargenPflichtigkeit && ChargenCollection != null && ChargenCollection.Count > 0 ? ChargenCollection[0].Charge : string.Empty;
-            var conn = _man.MainDevice.GenericConnection;
-            var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Jahr, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, "
-                                                 + "HerkunftsLPKennung, ZielLPKennung, MengeBasis, MengeLager, Einstandspreis, Referenz) "
-                                                 + "VALUES (@man, @id, @job, @jahr, @art, @datum, @artikel, @auspraegung, @quelle, @ziel, @basis, @lager, @ek, @ref)");
-            cmd.AppendInParameter("man", typeof(short), _man.Id);
-            cmd.AppendInParameter("id", typeof(int), BuchungsHandleNew);
-            cmd.AppendInParameter("job", typeof(int), job == null ? 0 : (job.JobHandle != 0 ? job.JobHandle : job.JobHandleNew));
-            cmd.AppendInParameter("jahr", typeof(short), MandantenJahr);
-            cmd.AppendInParameter("art", typeof(string), Lagerbewegungsart.Bewegungsart);
-            cmd.AppendInParameter("datum", typeof(DateTime), Bewegungsdatum);
-            cmd.AppendInParameter("artikel", typeof(string), Artikelnummer);
-            cmd.AppendInParameter("auspraegung", typeof(int), AuspraegungsHandle);
-            cmd.AppendInParameter("quelle", typeof(int), platzQuelle);
-            cmd.AppendInParameter("ziel", typeof(int), platzZiel);
-            cmd.AppendInParameter("basis", typeof(decimal), MengeBasis);
-            cmd.AppendInParameter("lager", typeof(decimal), MengeLager);
-            cmd.AppendInParameter("ek", typeof(decimal), Einstandspreis);
-            cmd.AppendInParameter("ref", typeof(string), Referenz);
-            cmd.ExecuteNonQuery();
-            var serien = SerienNummernPflichtigkeit ? SerienNummernCollection : null;
-            if (platzQuelle != 0) BestandAendern(_man, platzQuelle, Artikelnummer, AuspraegungsHandle, charge, -MengeBasis, serien);
-            if (platzZiel != 0) BestandAendern(_man, platzZiel, Artikelnummer, AuspraegungsHandle, charge, MengeBasis, serien);
-            IstGespeichert = true;
-            return true;
-        }
-
-        internal static void BestandAendern(Mandant mandant, int platz, string artikel, int auspraegung, string charge, decimal menge, IEnumerable<SeriennummernEintrag> serien)
-        {
-            var conn = mandant.MainDevice.GenericConnection;
-            var where = "Mandant = " + mandant.Id + " AND PlatzID = " + platz + " AND Artikelnummer = " + SqlStrings.ToSqlString(artikel)
-                        + " AND AuspraegungID = " + auspraegung + " AND ISNULL(Charge, '') = " + SqlStrings.ToSqlString(charge ?? string.Empty);
-            var id = ConversionHelper.ToInt32(conn.Lookup.GetValue("BestandsID", "ELBELORLagerplatzbestaende", where));
-            if (id == 0)
-            {
-                id = mandant.MainDevice.GetTan("ELBELORLagerplatzbestaende", mandant.Id);
-                var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) "
-                                                     + "VALUES (@man, @id, @platz, @artikel, @auspraegung, @charge, 0)");
-                ins.AppendInParameter("man", typeof(short), mandant.Id);
-                ins.AppendInParameter("id", typeof(int), id);
-                ins.AppendInParameter("platz", typeof(int), platz);
-                ins.AppendInParameter("artikel", typeof(string), artikel);
-                ins.AppendInParameter("auspraegung", typeof(int), auspraegung);
-                ins.AppendInParameter("charge", typeof(string), charge ?? string.Empty);
-                ins.ExecuteNonQuery();
-            }
-            var upd = conn.CreateSqlStringCommand("UPDATE ELBELORLagerplatzbestaende SET Bestand = ISNULL(Bestand, 0) + @menge WHERE Mandant = @man AND BestandsID = @id");
-            upd.AppendInParameter("menge", typeof(decimal), menge);
-            upd.AppendInParameter("man", typeof(short), mandant.Id);
-            upd.AppendInParameter("id", typeof(int), id);
-            upd.ExecuteNonQuery();
-            if (serien == null) return;
-            foreach (var s in serien)
-            {
-                var sn = conn.CreateSqlStringCommand(menge > 0
-                    ? "INSERT INTO ELBELORLagerplatzbestaendeSerienNr (Mandant, BestandsID, Seriennummer) VALUES (@man, @id, @sn)"
-                    : "DELETE FROM ELBELORLagerplatzbestaendeSerienNr WHERE Mandant = @man AND BestandsID = @id AND Seriennummer = @sn");
-                sn.AppendInParameter("man", typeof(short), mandant.Id);
-                sn.AppendInParameter("id", typeof(int), id);
-                sn.AppendInParameter("sn", typeof(string), s.Seriennummer);
-                sn.ExecuteNonQuery();
-            }
-        }
-
-        /// <summary>Takes a saved movement back: the stock of its bins is restored and the row deleted.</summary>
-        internal static void Undo(Mandant mandant, int buchungsId)
-        {
-            var conn = mandant.MainDevice.GenericConnection;
-            string artikel = null, charge = null;
-            int auspraegung = 0, quelle = 0, ziel = 0;
-            decimal menge = 0;
-            using (var r = conn.ExecuteReader("SELECT Artikelnummer, AuspraegungID, '' AS Charge, HerkunftsLPKennung AS PlatzIDQuelle, ZielLPKennung AS PlatzIDZiel, MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Mandant = "
-                                              + mandant.Id + " AND BuchungsID = " + buchungsId))
-            {
-                if (!r.Read()) return;
-                artikel = r.GetString("Artikelnummer");
-                auspraegung = r.GetInt32("AuspraegungID");
-                charge = r.GetString("Charge");
-                quelle = r.GetInt32("PlatzIDQuelle");
-                ziel = r.GetInt32("PlatzIDZiel");
-                menge = r.GetDecimal("MengeBasis");
-            }
-            if (quelle != 0) BestandAendern(mandant, quelle, artikel, auspraegung, charge, menge, null);
-            if (ziel != 0) BestandAendern(mandant, ziel, artikel, auspraegung, charge, -menge, null);
-            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + mandant.Id + " AND BuchungsID = " + buchungsId);
         }
     }
 }
