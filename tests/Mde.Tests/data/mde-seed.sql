@@ -7,7 +7,7 @@ INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache
 GO
 DELETE FROM abaMdeBelegarten WHERE Kennzeichen IN ('WE', 'WES')
 GO
-INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen) VALUES ('WE', 'Wareneingang', -1, 0, -1, 1, 'ELS')
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung) VALUES ('WE', 'Wareneingang', -1, 0, -1, 1, 'ELS', -1)
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen) VALUES ('WES', 'Wareneingang Soll', -1, -1, -1, 2, 'EB')
 GO
@@ -92,4 +92,42 @@ GO
 DELETE FROM abaMdeGeraete WHERE MachineID = 'MDE01'
 GO
 INSERT INTO abaMdeGeraete (MachineID, AppName, AppVersion, Bearbeiter) VALUES ('MDE01', 'MDE Belege', '3.0.0', 'mde1')
+GO
+-- ERP lists: browser 1 shows the open target documents of type WES
+DELETE FROM abaMdeBrowser WHERE ID = 1
+GO
+INSERT INTO abaMdeBrowser (ID, LISTID, Caption, [Table], Clause) VALUES (1, 1, 'Offene Bestellungen', 'abaMdeBelege', 'IstSollBeleg = -1')
+GO
+DELETE FROM abaMdeBrowserFields WHERE ID = 1
+GO
+INSERT INTO abaMdeBrowserFields (ID, LISTID, [INDEX], Caption, FieldName, ColumnWidth, Alignment, Datatype) VALUES (1, 1, 0, 'Beleg', 'Referenznummer', 100, 0, 0)
+GO
+INSERT INTO abaMdeBrowserFields (ID, LISTID, [INDEX], Caption, FieldName, ColumnWidth, Alignment, Datatype) VALUES (1, 1, 1, 'Lieferant', 'Empfaenger', 300, 0, 0)
+GO
+UPDATE abaMdeBelegarten SET SollBelegBrowserID = 1 WHERE Kennzeichen = 'WES'
+GO
+-- inventory: count list 3 of 2026 exists in the ERP, count list 9 does not any more
+DELETE FROM KHKIVBelege WHERE Mandant = 1 AND ZaehllisteID IN (3, 9)
+GO
+INSERT INTO KHKIVBelege (Mandant, Jahr, ZaehllisteID, Zaehlliste, Zaehldatum, IstVerbucht) VALUES (1, 2026, 3, 'Inventur Halle 1', '2026-12-31', 0)
+GO
+DELETE FROM abaMdeIVLagerplaetze WHERE Mandant = 1
+GO
+INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehlliste) VALUES (1, 9, 2025, 12, 'Inventur 2025')
+GO
+-- picking store refill settings and a picture of the ERP side
+DELETE FROM abaMdeKommLagerEinstellungen WHERE Mandant = 1
+GO
+INSERT INTO abaMdeKommLagerEinstellungen (Mandant, Matchcode, MengeberechnungModus, IstAutoProzess, LagerplatzIdZiel, LagerkennungZiel, MdeBelegkennzeichen, Aktiv) VALUES (1, 'Kommissionierlager auffuellen', 0, -1, 21, 'KOM', 'LU', -1)
+GO
+DELETE FROM abaMdeSage100Bilder WHERE Mandant = 1
+GO
+INSERT INTO abaMdeSage100Bilder (Mandant, MdeBildId, Verursachertyp, VerursacherId, VerursacherSubId, Bild, BildTyp, BildText) VALUES (1, 1, 0, 4711, 1, X'89504E47', 0, 'Wareneingang 4711')
+GO
+-- articles of the documents (stock-managed)
+DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('A-100', 'A-200')
+GO
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Artikelgruppe, Basismengeneinheit, DezimalstellenBasis, Lagerfuehrung) VALUES (1, 'A-100', 'Schraube M6', 'KLEIN', 'Stk', 0, -1)
+GO
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Artikelgruppe, Basismengeneinheit, DezimalstellenBasis, Lagerfuehrung) VALUES (1, 'A-200', 'Motor 230V', 'MOTOR', 'Stk', 0, -1)
 GO
