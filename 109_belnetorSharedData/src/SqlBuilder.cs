@@ -111,12 +111,6 @@ namespace belnetor.Shared.Data
         /// </summary>
         private static SqlBuilderCache _cache = new SqlBuilderCache();
 
-        private static string IgnoreList(params string[] lists)
-        {
-            var names = lists.Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
-            return names.Length == 0 ? null : string.Join(", ", names);
-        }
-
         public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false)
         {
             if (cache)
@@ -146,14 +140,15 @@ namespace belnetor.Shared.Data
         }
 
         /// <summary>
-        /// identityColumn, skipProperties and exceptColumns (the names the MDE code uses) are left out of
-        /// the columns like ignoreProperties; the statement is the same with or without a transaction
-        /// (useTransaction) and an insert has no comparisons (equalsOperators).
+        /// skipProperties and exceptColumns (the names the MDE code uses) are left out like ignoreProperties;
+        /// the statement is the same with or without a transaction (useTransaction) and an insert has no
+        /// comparisons (equalsOperators).
         /// </summary>
-        public static string GetSqlInsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false,
-            string identityColumn = null, bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true) where T : new()
+        public static string GetSqlInsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false,
+            bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true) where T : new()
         {
-            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, skipProperties, exceptColumns);
+            ignoreProperties = IgnoreWith(IgnoreWith(ignoreProperties, skipProperties, false), exceptColumns, false);
+            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Insert");
@@ -196,10 +191,10 @@ namespace belnetor.Shared.Data
 
             return sql;
         }
-        public static string GetSqlUpdateString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false,
-            string identityColumn = null, bool useTransaction = false) where T : new()
+        public static string GetSqlUpdateString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false,
+            bool useTransaction = false) where T : new()
         {
-            ignoreProperties = IgnoreList(ignoreProperties, identityColumn);
+            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Update");
@@ -365,10 +360,10 @@ namespace belnetor.Shared.Data
         /// <summary>
         /// userDefined false leaves the user-defined fields out; skipProperties as ignoreProperties.
         /// </summary>
-        public static string GetSqlUpsertString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false,
+        public static string GetSqlUpsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false,
             bool userDefined = true, bool useTransaction = false, string skipProperties = null) where T : new()
         {
-            ignoreProperties = IgnoreList(ignoreProperties, skipProperties);
+            ignoreProperties = IgnoreWith(IgnoreWith(ignoreProperties, skipProperties, false), identityColumn, ignoreRowVersion);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Upsert");
@@ -386,6 +381,16 @@ namespace belnetor.Shared.Data
             {
                 return GetSqlUpsertString(entity, tableName, clause, addProperties, ignoreProperties, cache);
             }
+        }
+
+        /// <summary>
+        /// The identity column (set by the database) and, with ignoreRowVersion, the rowversion column
+        /// Timestamp are left out of the statement like the ignored properties.
+        /// </summary>
+        private static string IgnoreWith(string ignoreProperties, string identityColumn, bool ignoreRowVersion)
+        {
+            var names = new[] { ignoreProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null }.Where(n => !string.IsNullOrWhiteSpace(n)).ToArray();
+            return names.Length == 0 ? null : string.Join(",", names);
         }
 
         #region DapperDynamicParameters 
