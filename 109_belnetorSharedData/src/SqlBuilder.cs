@@ -111,6 +111,12 @@ namespace belnetor.Shared.Data
         /// </summary>
         private static SqlBuilderCache _cache = new SqlBuilderCache();
 
+        private static string IgnoreList(params string[] lists)
+        {
+            var names = lists.Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
+            return names.Length == 0 ? null : string.Join(", ", names);
+        }
+
         public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false)
         {
             if (cache)
@@ -140,15 +146,15 @@ namespace belnetor.Shared.Data
         }
 
         /// <summary>
-        /// skipProperties and exceptColumns (the names the MDE code uses) are left out like ignoreProperties;
-        /// the statement is the same with or without a transaction (useTransaction) and an insert has no
-        /// comparisons (equalsOperators).
+        /// identityColumn, skipProperties and exceptColumns (the names the MDE code uses) are left out of
+        /// the columns like ignoreProperties, and with ignoreRowVersion the rowversion column Timestamp; the
+        /// statement is the same with or without a transaction (useTransaction) and an insert has no comparisons
+        /// (equalsOperators).
         /// </summary>
-        public static string GetSqlInsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false,
-            bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true) where T : new()
+        public static string GetSqlInsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false,
+            string identityColumn = null, bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true, bool ignoreRowVersion = false) where T : new()
         {
-            ignoreProperties = IgnoreWith(IgnoreWith(ignoreProperties, skipProperties, false), exceptColumns, false);
-            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
+            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, skipProperties, exceptColumns, ignoreRowVersion ? "Timestamp" : null);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Insert");
@@ -191,10 +197,10 @@ namespace belnetor.Shared.Data
 
             return sql;
         }
-        public static string GetSqlUpdateString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false,
-            bool useTransaction = false) where T : new()
+        public static string GetSqlUpdateString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false,
+            string identityColumn = null, bool useTransaction = false, bool ignoreRowVersion = false) where T : new()
         {
-            ignoreProperties = IgnoreWith(ignoreProperties, identityColumn, ignoreRowVersion);
+            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Update");
@@ -358,12 +364,13 @@ namespace belnetor.Shared.Data
             return querySql;
         }
         /// <summary>
-        /// userDefined false leaves the user-defined fields out; skipProperties as ignoreProperties.
+        /// userDefined false leaves the user-defined fields out; skipProperties, identityColumn and (ignoreRowVersion)
+        /// Timestamp as ignoreProperties.
         /// </summary>
-        public static string GetSqlUpsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false, string identityColumn = null, bool ignoreRowVersion = false,
-            bool userDefined = true, bool useTransaction = false, string skipProperties = null) where T : new()
+        public static string GetSqlUpsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string addProperties = null, string ignoreProperties = null, bool cache = false,
+            bool userDefined = true, bool useTransaction = false, string skipProperties = null, string identityColumn = null, bool ignoreRowVersion = false) where T : new()
         {
-            ignoreProperties = IgnoreWith(IgnoreWith(ignoreProperties, skipProperties, false), identityColumn, ignoreRowVersion);
+            ignoreProperties = IgnoreList(ignoreProperties, skipProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Upsert");
@@ -383,15 +390,6 @@ namespace belnetor.Shared.Data
             }
         }
 
-        /// <summary>
-        /// The identity column (set by the database) and, with ignoreRowVersion, the rowversion column
-        /// Timestamp are left out of the statement like the ignored properties.
-        /// </summary>
-        private static string IgnoreWith(string ignoreProperties, string identityColumn, bool ignoreRowVersion)
-        {
-            var names = new[] { ignoreProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null }.Where(n => !string.IsNullOrWhiteSpace(n)).ToArray();
-            return names.Length == 0 ? null : string.Join(",", names);
-        }
 
         #region DapperDynamicParameters 
 
