@@ -100,7 +100,7 @@ namespace belnetor.Sage100.Integration.Lager
                 sb.Append(" and lb.PlatzId in @platzId");
             // Ordering by BestandsId gives a stable order of rows within each group.
             sb.Append(" order by BestandsId");
-            var query = man.MainDevice.Query<Lagerbestand>(sb.ToString(), new { man.Id, auspraegungId, lagerkennungen, platzIds, artikelnummer = artikel?.Artikelnummer }).ToList();
+            var query = man.MainDevice.Query<Lagerbestand>(sb.ToString(), new { mandant = man.Id, auspraegungId, lagerkennungen, platzId = platzIds, artikelnummer = artikel?.Artikelnummer }).ToList();
 
             var dict = new Dictionary<string, MengePositionItem>();
             // Grouping by article and variant lets the article data and unit calculator be built
@@ -162,7 +162,7 @@ namespace belnetor.Sage100.Integration.Lager
         public static decimal? GetLagerBestand(Engine.Mandant man, string artikel, int auspraegungId, int platzId)
         {
             var sql = "SELECT SUM(Bestand) AS SumBestand FROM ELBELORLagerplatzbestaende with (readuncommitted) WHERE Mandant = @mandant AND Artikelnummer = @artikel AND AuspraegungID = @auspraegungId AND PlatzID = @platzId";
-            return man.MainDevice.ExecuteScalar<decimal?>(sql, new { man.Id, auspraegungId, platzId, artikel });
+            return man.MainDevice.ExecuteScalar<decimal?>(sql, new { mandant = man.Id, auspraegungId, platzId, artikel });
         }
 
         /// <summary>
@@ -191,7 +191,7 @@ namespace belnetor.Sage100.Integration.Lager
             var group = " GROUP BY abaPalettenPos.Artikelnummer, abaPalettenPos.AuspraegungID, abaPaletten.LagerplatzID";
             sql += where;
             sql += group;
-            var query = man.MainDevice.Query<Lagerbestand>(sql, new { man.Id, auspraegungId, platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
+            var query = man.MainDevice.Query<Lagerbestand>(sql, new { mandant = man.Id, auspraegungId, platzId = platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
             
             var dict = new Dictionary<int, MengePositionItem>();
             foreach (var best in query)
@@ -230,13 +230,13 @@ namespace belnetor.Sage100.Integration.Lager
             if (DataSchemaHelper.AuspraegungIdExists(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction()))
                 sql += "  and ELBELORChargen.AuspraegungID = ELBELORLagerplatzbestaende.AuspraegungID";
             sql += " where ELBELORLagerplatzbestaendeChargen.Mandant = @mandant and ELBELORLagerplatzbestaendeChargen.BestandsId in @bestandsIds order by isnull(ELBELORChargen.Verfallsdatum, DateAdd(YEAR, 99, GetDate())), ELBELORLagerplatzbestaendeChargen.BestandsId";
-            return man.MainDevice.Query<ChargeBestand>(sql, new { man.Id, bestandsIds });
+            return man.MainDevice.Query<ChargeBestand>(sql, new { mandant = man.Id, bestandsIds });
         }
 
         private static IEnumerable<SeriennummerBestand> GetSeriennummerBestand(Engine.Mandant man, int[] bestandsIds)
         {
             var sql = "select Seriennummer, BestandsId from ELBELORLagerplatzbestaendeSerienNr with (readuncommitted) where Mandant = @mandant and bestandsId in @bestandsIds";
-            return man.MainDevice.Query<SeriennummerBestand>(sql, new { man.Id, bestandsIds });
+            return man.MainDevice.Query<SeriennummerBestand>(sql, new { mandant = man.Id, bestandsIds });
         }
 
         /// <summary>
@@ -275,7 +275,7 @@ namespace belnetor.Sage100.Integration.Lager
             sql.Append(" group by lbc.Charge, lb.PlatzID, isnull(c.Verfallsdatum, DateAdd(YEAR, 99, GetDate()))");
             sql.Append(" order by isnull(c.Verfallsdatum, DateAdd(YEAR, 99, GetDate())), lbc.Charge, lb.PlatzID");
 
-            var query = man.MainDevice.Query<ChargeBestand>(sql.ToString(), new { man.Id, auspraegungId, chargen, platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
+            var query = man.MainDevice.Query<ChargeBestand>(sql.ToString(), new { mandant = man.Id, auspraegungId, chargen, platzId = platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
             var dict = new Dictionary<int, MengePositionItem>();
             foreach (var charge in query)
             {
@@ -330,7 +330,7 @@ namespace belnetor.Sage100.Integration.Lager
             sql += group;
             sql += order;
 
-            var query = man.MainDevice.Query<ChargeBestand>(sql, new { man.Id, auspraegungId, chargen, platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
+            var query = man.MainDevice.Query<ChargeBestand>(sql, new { mandant = man.Id, auspraegungId, chargen, platzId = platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
             var dict = new Dictionary<int, MengePositionItem>();
             foreach (var best in query)
             {
@@ -377,7 +377,7 @@ namespace belnetor.Sage100.Integration.Lager
             if (platzIds != null && platzIds.Length != 0)
                 sql.Append(" and lb.PlatzId in @platzId");
 
-            var query = man.MainDevice.Query<SeriennummerBestand>(sql.ToString(), new { man.Id, auspraegungId, seriennummern, platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
+            var query = man.MainDevice.Query<SeriennummerBestand>(sql.ToString(), new { mandant = man.Id, auspraegungId, seriennummern, platzId = platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
             var dict = new Dictionary<int, MengePositionItem>();
             foreach (var snr in query)
             {
@@ -430,7 +430,7 @@ namespace belnetor.Sage100.Integration.Lager
             sql += where;
             sql += group;
 
-            var query = man.MainDevice.Query<SeriennummerBestand>(sql, new { man.Id, auspraegungId, seriennummern, platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
+            var query = man.MainDevice.Query<SeriennummerBestand>(sql, new { mandant = man.Id, auspraegungId, seriennummern, platzId = platzIds, lagerKennungen, artikelnummer = artikel.Artikelnummer }).ToList();
             var dict = new Dictionary<int, MengePositionItem>();
             foreach (var best in query)
             {
