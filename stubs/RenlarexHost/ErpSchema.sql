@@ -1051,6 +1051,137 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 003 belnetor.Disposition, 001 belnetor.AbsatzplanKI, 005 (disposition task)
+GO
+CREATE TABLE ELBELORDispoArtikel (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    BelPosID int NOT NULL,
+    VorPosID int NULL,
+    Type smallint NOT NULL,
+    Liefertermin datetime NULL,
+    Lieferwoche int NULL,
+    Menge decimal(19,6) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, BelPosID, Type)
+)
+GO
+-- 010 (belnetor.Mde)
+CREATE TABLE USysSetup (
+    Tree varchar(255) NOT NULL,
+    Token varchar(255) NOT NULL,
+    Property varchar(255) NOT NULL,
+    [Value] varchar(max) NULL,
+    PRIMARY KEY (Tree, Token, Property)
+)
+GO
+-- 024, 025, 027 (RENROZO batches and serial numbers): batch TANs, special releases, feedback batches/serials, release tracking columns
+GO
+CREATE TABLE dalnoViaTan (
+    Mandant smallint NOT NULL,
+    [Key] varchar(255) NOT NULL,
+    Tan int NOT NULL,
+    PRIMARY KEY (Mandant, [Key])
+)
+GO
+CREATE TABLE dalnoViaSonderfreigaben (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Sonderfreigabe int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    FreigabeBearbeiter varchar(255) NULL,
+    FreigabeDatum datetime NULL,
+    Aktiv smallint NULL,
+    StatusDatum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, Charge, Sonderfreigabe)
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenChargen (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Menge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, RueckmeldungID, Charge)
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenSerienNr (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    PRIMARY KEY (Mandant, RueckmeldungID, Seriennummer)
+)
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumZeitStart datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Meldung varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Kommentar varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD MitPaletten smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD NurPalettenInBestand smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Rekursiv smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD StatusBenutzer varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Benutzer varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Grund int NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD GrundBezeichnung varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Massnahme varchar(255) NULL
+GO
+-- 025: batch analyses
+GO
+CREATE TABLE dalnoViaAnalysen (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Charge varchar(255) NULL,
+    AnalysenReferenz varchar(255) NULL,
+    AnalysenReferenzBezeichnung varchar(255) NULL,
+    MerkmalID int NULL,
+    Bezeichnung varchar(255) NULL,
+    MerkmalGruppe int NULL,
+    Testmethode varchar(255) NULL,
+    Bemerkungen varchar(255) NULL,
+    Bearbeiter varchar(255) NULL,
+    Datum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    StatusDatum datetime NULL,
+    AnalysenID int NOT NULL,
+    ProbenPalette varchar(255) NULL,
+    ProbenQuelle varchar(255) NULL,
+    IstwertNum decimal(21,8) NULL,
+    SollwertNum decimal(21,8) NULL,
+    ToleranzAbsolutMinNum decimal(21,8) NULL,
+    ToleranzAbsolutMaxNum decimal(21,8) NULL,
+    IstwertText varchar(255) NULL,
+    SollwertText varchar(255) NULL,
+    ToleranzAbsolutMinText varchar(255) NULL,
+    ToleranzAbsolutMaxText varchar(255) NULL,
+    IstwertDate datetime NULL,
+    SollwertDate datetime NULL,
+    ToleranzAbsolutMinDate datetime NULL,
+    ToleranzAbsolutMaxDate datetime NULL,
+    Bewertung decimal(21,8) NULL,
+    WiederholungsID int NULL,
+    WiederholungsTyp varchar(255) NULL,
+    UrsprungsAnalysenID int NULL,
+    UrsprungsAnalysenText varchar(255) NULL,
+    ReferenceAnalysenID int NULL,
+    IstwertOperator varchar(255) NULL,
+    IstAusserToleranz smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, AnalysenID)
+)
+GO
 -- 031 belnetor.Sage100.Integration.Dms: the DMS archive (configurations, documents, type mappings) and document links.
 GO
 CREATE TABLE USysDMSArchiveConfiguration (
