@@ -1,5 +1,7 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.Entities.Main.MainEntities (GenericDevice.Entities): the
 // entity access of the company database: its adapter (the device) and the entity repositories the project calls.
+using Renlarex.OfficeLine.Data;
+
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
     public class MainEntities
@@ -14,6 +16,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Artikel = new EntityTable<ArtikelItem>(device, "ELBELORArtikel", "Artikelnummer", "Mandant");
             ArtikelVarianten = new EntityTable<ArtikelVariantenItem>(device, "ELBELORArtikelVarianten", "Artikelnummer", "Mandant", "AuspraegungID");
             Lagerorte = new EntityTable<LagerorteItem>(device, "ELBELORLagerorte", "Mandant", "Lagerkennung");
+            VKBelege = new EntityTable<VKBelegeItem>(device, "KHKVKBelege", "BelID", "Mandant");
+            EKBelege = new EntityTable<EKBelegeItem>(device, "KHKEKBelege", "Mandant", "BelID");
+            VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
+            EKBelegarten = new EntityTable<EKBelegartenItem>(device, "KHKEKBelegarten", "Kennzeichen");
         }
 
         public GenericDevice Adapter { get; }
@@ -24,5 +30,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<ArtikelItem> Artikel { get; }
         public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
         public EntityTable<LagerorteItem> Lagerorte { get; }
+        public EntityTable<VKBelegeItem> VKBelege { get; }
+        public EntityTable<EKBelegeItem> EKBelege { get; }
+        public EntityTable<VKBelegartenItem> VKBelegarten { get; }
+        public EntityTable<EKBelegartenItem> EKBelegarten { get; }
     }
 }
