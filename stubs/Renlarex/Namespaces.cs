@@ -295,7 +295,6 @@ namespace Renlarex.OfficeLine.Wawi.Inventur { internal static class NamespaceMar
 namespace Renlarex.OfficeLine.Wawi.Lager { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerBasic { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine.Buchungen { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine.Entities { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Wawi.LagerEngine.Enums { internal static class NamespaceMarker { } }

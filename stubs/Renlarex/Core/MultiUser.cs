@@ -12,7 +12,8 @@ namespace Renlarex.Core.MultiUser
         Exclusive = 1,
         Shared = 2,
         Wait = 3,
-        NoWait = 4
+        NoWait = 4,
+        Write = Exclusive
     }
 
     public class Semaphore : IDisposable

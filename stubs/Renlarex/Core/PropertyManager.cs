@@ -23,6 +23,11 @@ namespace Renlarex.Core.Tools
             }
         }
 
+        public object GetValue(int id, bool allUsers) => GetValue(id);
+
+        /// <summary>The company settings that hold for every user.</summary>
+        public MandantProperties PropertiesAllUsers => new MandantProperties(this);
+
         public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
         public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));
         public int GetIntValue(int id) => ConversionHelper.ToInt32(GetValue(id));

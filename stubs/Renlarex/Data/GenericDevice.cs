@@ -110,6 +110,11 @@ namespace Renlarex.OfficeLine.Data
     public interface IGenericReader : IDataReader
     {
         object GetValue(string name);
+        bool HasRows { get; }
+        int GetInt32(string name);
+        string GetString(string name);
+        decimal GetDecimal(string name);
+        bool GetDBBoolean(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -285,6 +290,12 @@ namespace Renlarex.OfficeLine.Data
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();
         public bool Read() => _r.Read();
+        public bool HasRows => ((System.Data.Common.DbDataReader)_r).HasRows;
+        private object Named(string name) { var v = _r[name]; return v is DBNull ? null : v; }
+        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(Named(name));
+        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(Named(name));
+        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(Named(name));
+        public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(Named(name));
     }
 
     /// <summary>Single-value lookups: SELECT field FROM table WHERE clause.</summary>
@@ -315,6 +326,7 @@ namespace Renlarex.OfficeLine.Data
             return Convert.ToInt32(_conn.NewCommand(sb.ToString()).ExecuteScalar(), CultureInfo.InvariantCulture);
         }
 
+        public string GetString(string field, string table, string where, string defaultValue) => RowCount("*", table, where) == 0 ? defaultValue : GetString(field, table, where);
         public string GetString(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where));
         public int GetInt32(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where));
         public short GetInt16(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where));

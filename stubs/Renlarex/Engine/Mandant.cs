@@ -118,10 +118,16 @@ namespace Renlarex.OfficeLine.Engine
         public Benutzer Benutzer { get; }
         public ParameterBag ParameterBag { get; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
+        public PeriodenManager PeriodenManager => new PeriodenManager(this);
+        public WaehrungsManager WaehrungsManager => new WaehrungsManager(this);
+        public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
         /// <summary>The name of the company's database (the SQLite file's name without extension).</summary>
         public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile);
         public TranslationService TranslationService { get; } = new TranslationService();
+
+        /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>
+        public bool ExecuteGARRITIX2(GarritixDefinitionManager.GarritixListId listId, IGarritixContext context) => GarritixDefinitionManager.Fire(context);
     }
 
     public class Benutzer
@@ -230,5 +236,16 @@ namespace Renlarex.OfficeLine.Engine
         public UserDefinedField this[string name] => Find(f => string.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase));
 
         public bool Contains(string name) => this[name] != null;
+
+        /// <summary>Takes the values of the fields of <paramref name="source"/> (fields missing here are added).</summary>
+        public void Overwrite(UserDefinedFieldCollection source, string[] ignore, bool onlyExisting)
+        {
+            foreach (var f in source)
+            {
+                var own = this[f.Name];
+                if (own == null && !onlyExisting) Add(own = new UserDefinedField(f.Name, f.Caption, f.Size, f.Readonly, f.FieldType, f.Nullable, f.DefaultValue));
+                if (own != null) own.Value = f.Value;
+            }
+        }
     }
 }

@@ -55,6 +55,10 @@ namespace Renlarex.OfficeLine.Shared
             _items.Add(item);
         }
 
+        public IEnumerable<ApplicationStateInfoItem> Errors => _items;
+        public bool Remove(ApplicationStateInfoItem item) => _items.Remove(item);
+        public ApplicationStateInfoItem AppendWarning(int number, string description, params object[] args) => AppendWarning(number, string.Format(description, args));
+
         public void AddRange(IEnumerable<ApplicationStateInfoItem> items)
         {
             foreach (var i in items.ToList()) Add(i);

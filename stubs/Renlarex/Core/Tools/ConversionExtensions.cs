@@ -6,5 +6,6 @@ namespace Renlarex.Core.Tools
     {
         public static int ToInt32(this object value) => ConversionHelper.ToInt32(value);
         public static short ToInt16(this object value) => ConversionHelper.ToInt16(value);
+        public static bool ToBoolean(this object value) => ConversionHelper.ToBoolean(value);
     }
 }

@@ -10,5 +10,6 @@ namespace Renlarex.Core.Tools
 
         /// <summary>True for a date the database can store (not the empty date DateTime.MinValue).</summary>
         public static bool IsValidDateTime(DateTime value) => value >= SqlMin && value <= DateTime.MaxValue;
+        public static bool IsValidDate(DateTime value) => IsValidDateTime(value);
     }
 }

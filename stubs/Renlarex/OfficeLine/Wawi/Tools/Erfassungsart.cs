@@ -5,5 +5,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
     {
         Verkauf = 4000,
         Einkauf = 4100,
+        VK = Verkauf,
+        EK = Einkauf,
+        Bestellung = Einkauf,
     }
 }

@@ -35,7 +35,46 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             using (var r = cmd.ExecuteReader())
             {
                 if (!r.Read()) return null;
-                var item = new TItem();
+                return Read(r);
+            }
+        }
+
+        /// <summary>A new empty item of this table (an EntityItem saves into the table).</summary>
+        public TItem CreateItem()
+        {
+            var item = new TItem();
+            if (item is Renlarex.OfficeLine.Data.Entities.EntityItem e)
+            {
+                e.Device = _device;
+                e.TableName = _table;
+                e.KeyColumns = _keys;
+            }
+            return item;
+        }
+
+        /// <summary>The rows matching every clause parameter.</summary>
+        public System.Collections.Generic.List<TItem> GetList(Renlarex.OfficeLine.Data.Entities.QueryParameterList parameters)
+        {
+            var ops = new[] { "=", "<>", ">", "<" };
+            var cmd = _device.GenericConnection.NewCommand("SELECT * FROM " + _table + (parameters.Clauses.Count == 0 ? string.Empty
+                : " WHERE " + string.Join(" AND ", parameters.Clauses.Select((c, i) => c.Column + " " + ops[(int)c.Comparison] + " @p" + i))));
+            for (int i = 0; i < parameters.Clauses.Count; i++)
+            {
+                var p = cmd.CreateParameter();
+                p.ParameterName = "@p" + i;
+                p.Value = parameters.Clauses[i].Value ?? DBNull.Value;
+                cmd.Parameters.Add(p);
+            }
+            var list = new System.Collections.Generic.List<TItem>();
+            using (var r = cmd.ExecuteReader())
+                while (r.Read()) list.Add(Read(r));
+            return list;
+        }
+
+        private TItem Read(System.Data.IDataRecord r)
+        {
+            {
+                var item = CreateItem();
                 foreach (var prop in typeof(TItem).GetProperties().Where(p => p.CanWrite))
                 {
                     var column = prop.Name;

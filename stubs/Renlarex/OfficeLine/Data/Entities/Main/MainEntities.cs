@@ -12,11 +12,23 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             EKBelege = new EntityTable<EKBelegeItem>(device, "KHKEKBelege", "Mandant", "BelID");
             VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
             EKBelegarten = new EntityTable<EKBelegartenItem>(device, "KHKEKBelegarten", "Kennzeichen");
+            Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
+            Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
+            ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
+            Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Mandant", "Stapelkennung");
+            DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
+            VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
         }
 
         public EntityTable<VKBelegeItem> VKBelege { get; }
         public EntityTable<EKBelegeItem> EKBelege { get; }
         public EntityTable<VKBelegartenItem> VKBelegarten { get; }
         public EntityTable<EKBelegartenItem> EKBelegarten { get; }
+        public EntityTable<KontokorrentItem> Kontokorrent { get; }
+        public EntityTable<AdressenItem> Adressen { get; }
+        public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
+        public EntityTable<DispostapelItem> Dispostapel { get; }
+        public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
+        public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
     }
 }

@@ -1,0 +1,20 @@
+// Stand-in for the Renlarex host: a calendar week after DIN 1355 / ISO 8601 (Renlarex.Core.Tools.CalendarWeekDIN1355); ToInt32 = year * 100 + week.
+using System;
+using System.Globalization;
+
+namespace Renlarex.Core.Tools
+{
+    public struct CalendarWeekDIN1355
+    {
+        public int Year { get; private set; }
+        public int Week { get; private set; }
+        public int ToInt32 => Year * 100 + Week;
+
+        public static CalendarWeekDIN1355 FromDate(DateTime date)
+        {
+            // the week belongs to the year of its Thursday
+            var thursday = date.Date.AddDays(3 - ((int)date.DayOfWeek + 6) % 7);
+            return new CalendarWeekDIN1355 { Year = thursday.Year, Week = (thursday.DayOfYear - 1) / 7 + 1 };
+        }
+    }
+}

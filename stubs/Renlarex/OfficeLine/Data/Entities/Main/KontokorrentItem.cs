@@ -1,0 +1,18 @@
+// Stand-in for the Renlarex host: a customer/supplier account, a row of ELBELORKontokorrent (Renlarex.OfficeLine.Data.Entities.Main.KontokorrentItem).
+using Renlarex.OfficeLine.Data.Entities;
+
+namespace Renlarex.OfficeLine.Data.Entities.Main
+{
+    public class KontokorrentItem : EntityItem
+    {
+        public string Kto { get; set; }
+        public short Mandant { get; set; }
+        public int? Adresse { get; set; }
+        public bool IstGesperrt { get; set; }
+        public short? Besteuerung { get; set; }
+        public string EULand { get; set; }
+        public string EUUStID { get; set; }
+        public short? Erloescode { get; set; }
+        public string WKz { get; set; }
+    }
+}

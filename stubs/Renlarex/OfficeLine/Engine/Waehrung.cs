@@ -1,0 +1,17 @@
+// Stand-in for the Renlarex host: a currency (Renlarex.OfficeLine.Engine.Waehrung): decimals, rounding, exchange rate.
+using System;
+
+namespace Renlarex.OfficeLine.Engine
+{
+    public class Waehrung
+    {
+        public string Kennzeichen { get; set; }
+        public short Nachkommastellen { get; set; } = 2;
+        public decimal Kurs { get; set; } = 1m;
+        public bool Floating { get; set; }
+
+        public decimal Round(decimal value) => Math.Round(value, Nachkommastellen, MidpointRounding.AwayFromZero);
+        public bool IsFloating(int periode, Waehrung eigenwaehrung) => Floating && eigenwaehrung?.Kennzeichen != Kennzeichen;
+        public decimal GetRate(short mandant, int periode) => Kurs;
+    }
+}

@@ -1,0 +1,29 @@
+// Stand-in for the Renlarex host: document functions (Renlarex.OfficeLine.Wawi.BelegBasic.BelegFunctions). Deleting the
+// accounting (FiBu) side of a document removes its open items (KHKOPHauptsatz/KHKOPNebensatz rows of the FiBu handles).
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Wawi.Tools;
+
+namespace Renlarex.OfficeLine.Wawi.BelegBasic
+{
+    public static class BelegFunctions
+    {
+        public static bool DeletePelriroBeleg(Mandant man, Erfassungsart erfassungsart, int belId, int fibuHandle, int wareneinsatz, int warenbestand,
+            int verrechneteAnzahlung, int verrechneteAnzahlungOhneLeistung, int varOhneLeistungFremdwaehrung, bool silent)
+        {
+            foreach (var handle in new[] { fibuHandle, wareneinsatz, warenbestand, verrechneteAnzahlung, verrechneteAnzahlungOhneLeistung, varOhneLeistungFremdwaehrung })
+            {
+                if (handle == 0) continue;
+                foreach (var table in new[] { "KHKOPNebensatz", "KHKOPHauptsatz" })
+                    using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+                    {
+                        cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                        cmd.CommandText = "DELETE FROM " + table + " WHERE Mandant = @m AND OPNummer = @h";
+                        Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
+                        Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "h", handle);
+                        cmd.ExecuteNonQuery();
+                    }
+            }
+            return true;
+        }
+    }
+}

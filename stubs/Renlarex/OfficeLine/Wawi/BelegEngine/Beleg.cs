@@ -1,0 +1,403 @@
+// Stand-in for the Renlarex host: the document engine's sales/purchase document (Renlarex.OfficeLine.Wawi.BelegEngine.Beleg).
+// A document is a row of KHKVKBelege (sales) or KHKEKBelege (purchase) with its positions in KHK?KBelegePositionen:
+// Load reads them, Save writes them (a new document draws BelID and Belegnummer from USysTan), Transform builds a
+// target document of another type from a source document with the source's header and positions.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Globalization;
+using System.Linq;
+using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Wawi.BelegBasic;
+using Renlarex.OfficeLine.Wawi.LagerEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public enum Belegherkunft { Erfassung = 0, Transformation = 1, Import = 2 }
+
+    public enum Angebotsstatus { Unbearbeitet = 0, Angenommen = 1, Abgelehnt = 2 }
+
+    /// <summary>Values the document hands to the data service (proxy) client.</summary>
+    public class BelegDataServiceTransfer
+    {
+        public bool IstBearbeitbar { get; set; }
+        public string VKProjektnummerErfassung { get; set; }
+        public bool HatSteuerAenderung { get; set; }
+        public bool IstBelegUebernahmeMoeglich { get; set; }
+        public bool IstBelegLoeschenMoeglich { get; set; }
+        public bool IstBelegInfodruckMoeglich { get; set; }
+        public bool IstParkenMoeglich { get; set; }
+        public bool IstBelegRabatteBearbeitenMoeglich { get; set; }
+        public bool HatZession { get; set; }
+        public bool HatRCPosUeberUnterschreitung { get; set; }
+        public bool HatAZV { get; set; }
+        public short VKKundenAdressenSuchen { get; set; }
+        public bool TrotzWarnungenSpeichern { get; set; }
+        public string KennzeichenAnzeige { get; set; }
+        public bool IstPelriroLoeschbar { get; set; }
+        public short EmpfaengerTyp { get; set; }
+        public short BelegartwechselMode { get; set; }
+    }
+
+    /// <summary>A process (Vorgang) the document belongs to.</summary>
+    public class BelegVorgangItem
+    {
+        public short Mandant { get; set; }
+        public int BelID { get; set; }
+        public int VorID { get; set; }
+        public int Handle { get => VorID; set => VorID = value; }
+        public string Projektnummer { get; set; }
+        public string VKProjektnummer { get => Projektnummer; set => Projektnummer = value; }
+        public bool IstErfuellt { get; set; }
+    }
+
+    public class Beleg
+    {
+        public Beleg(Mandant mandant, Erfassungsart erfassungsart) : this(mandant, erfassungsart, false) { }
+        public Beleg(Mandant mandant, Erfassungsart erfassungsart, bool mitDataService)
+        {
+            Mandant = mandant;
+            Erfassungsart = erfassungsart;
+            MitDataService = mitDataService;
+            Positionen = new BelegPositionCollection(this);
+            Belegdatum = DateTime.Today;
+        }
+        public Beleg(Mandant mandant, Erfassungsart erfassungsart, ErrorOutput errors, bool mitDataService) : this(mandant, erfassungsart, mitDataService) { }
+
+        public Mandant Mandant { get; }
+        public Erfassungsart Erfassungsart { get; }
+        public bool MitDataService { get; }
+        public bool SetHandles { get; set; } = true;
+        public bool SetPreisData { get; set; } = true;
+
+        internal string Table => Erfassungsart == Erfassungsart.Verkauf ? "KHKVKBelege" : "KHKEKBelege";
+        internal string PositionTable => Table + "Positionen";
+
+        public int Handle { get; set; }
+        public int Belegnummer { get; set; }
+        public string Kennzeichen => Belegart?.Kennzeichen;
+        public string BelegnummerFormatiert => Belegnummer.ToString(CultureInfo.InvariantCulture);
+        public Belegart Belegart { get; set; }
+        public DateTime Belegdatum { get; set; }
+        public short Belegjahr { get; set; }
+        public int Periode { get; set; }
+        public string A0Konto { get; set; }
+        public int A0AnsprechpartnerHandle { get; set; }
+        public int A1AnsprechpartnerHandle { get; set; }
+        public int RechnungAnsprechpartnerHandle { get; set; }
+        public string VKRechnungsempfaenger { get; set; }
+        public int VKA0AdressNummer { get; set; }
+        public int VKEinmalDebitorAdressNummer { get; set; }
+        public bool VKIstA0Einmalkunde { get; set; }
+        public bool VKIstInteressent { get; set; }
+        public string Kontogruppe { get; set; }
+        public string Bearbeiter { get; set; }
+        public string Sprache { get; set; } = "D";
+        public string Wkz { get; set; } = "EUR";
+        public decimal Fremdwaehrungskurs { get; set; } = 1m;
+        public DateTime Liefertermin { get; set; }
+        public int Lieferwoche { get; set; }
+        public short Lieferinfo { get; set; }
+        public decimal Bruttobetrag { get; set; }
+        public decimal Rabatt1 { get; set; }
+        public decimal Rabatt2 { get; set; }
+        public decimal Rabatt3 { get; set; }
+        public decimal Rabattbetrag1 { get; set; }
+        public decimal Rabattbetrag2 { get; set; }
+        public decimal Rabattbetrag3 { get; set; }
+        public bool HatAbsolutrabatt1 { get; set; }
+        public bool HatAbsolutrabatt2 { get; set; }
+        public bool HatAbsolutrabatt3 { get; set; }
+        public bool HatFolgebeleg { get; set; }
+        public int HandleReferenzbeleg { get; set; }
+        public int VorgangsHandle { get; set; }
+        public BelegVorgangItem Hauptvorgang { get; set; } = new BelegVorgangItem();
+        public string HauptvorgangsMatchcode { get; set; }
+        public List<BelegVorgangItem> Vorgaenge { get; } = new List<BelegVorgangItem>();
+        public int AnzahlBelegeVorgang { get; set; }
+        public int AnzahlBelegeProjekt { get; set; }
+        public int VKAnzahlBelegeVorgangGG { get; set; }
+        public Belegherkunft BelegHerkunft { get; set; }
+        public int FibuHandle { get; set; }
+        public int VKFibuHandleWarenbestand { get; set; }
+        public int VKFibuHandleWareneinsatz { get; set; }
+        public int VKFibuHandleVerrechneteAnzahlung { get; set; }
+        public int VKFibuHandleVerrechneteAnzahlungOhneLeistung { get; set; }
+        public int VKFibuHandleVAROhneLeistungFremdwaehrung { get; set; }
+        public DateTime VKGueltigkeitsdauer { get; set; }
+        public bool VKHatKommissionierungsfreigabe { get; set; }
+        public bool VKHatProjektMitSchlussRE { get; set; }
+        public bool VKIstSchlussrechnungInErfassung { get; set; }
+        public bool VKIstStornoAnzahlungsrechnung { get; set; }
+        public bool VKIstStornoSchlussrechnung { get; set; }
+        public ProjektEKPreisSetting VKProjektEKPreisfindung { get; set; }
+        public string VKProjektnummer { get; set; }
+        public int VKBelegHandleVorverkaufsbeleg { get; set; }
+        public Angebotsstatus VKAngebotsstatus { get; set; }
+        public bool GetKommissionierung { get; set; }
+        public LagerJob LagerJob { get; set; }
+        public BelegPositionCollection Positionen { get; }
+        public BelegZkdCollection ZKDs { get; set; } = new BelegZkdCollection();
+        public BelegZuschlagCollection Zuschlaege { get; set; } = new BelegZuschlagCollection();
+        public BelegStaffelrabattCollection Staffelrabatte { get; set; } = new BelegStaffelrabattCollection();
+        public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
+        public ParameterBag Bag { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();
+
+        private IDbCommand Command(string sql, params object[] nameValues)
+        {
+            var cmd = Mandant.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand();
+            cmd.Transaction = Mandant.MainDevice.ConnectionAdoNet.RealTransaction;
+            cmd.CommandText = sql;
+            for (int i = 0; i + 1 < nameValues.Length; i += 2)
+            {
+                var p = cmd.CreateParameter();
+                p.ParameterName = (string)nameValues[i];
+                p.Value = nameValues[i + 1] ?? DBNull.Value;
+                cmd.Parameters.Add(p);
+            }
+            return cmd;
+        }
+
+        private static T Get<T>(IDataRecord r, string name, T def = default(T))
+        {
+            for (int i = 0; i < r.FieldCount; i++)
+                if (string.Equals(r.GetName(i), name, StringComparison.OrdinalIgnoreCase))
+                    return r.IsDBNull(i) ? def : (T)Convert.ChangeType(r.GetValue(i), Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T), CultureInfo.InvariantCulture);
+            return def;
+        }
+
+        /// <summary>Reads document <paramref name="handle"/> with its positions; false when it does not exist.</summary>
+        public bool Load(int handle)
+        {
+            using (var cmd = Command("SELECT * FROM " + Table + " WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", handle))
+            using (var r = cmd.ExecuteReader())
+            {
+                if (!r.Read())
+                {
+                    Errors.AppendError(25020, "Beleg (ID='" + handle + "') nicht gefunden.");
+                    return false;
+                }
+                Handle = handle;
+                Belegnummer = Get<int>(r, "Belegnummer");
+                Belegdatum = Get(r, "Belegdatum", DateTime.Today);
+                Belegjahr = Get<short>(r, "Belegjahr");
+                Periode = Get<int>(r, "Periode");
+                A0Konto = Get<string>(r, "A0Empfaenger");
+                VKRechnungsempfaenger = Get<string>(r, "A0Empfaenger");
+                VorgangsHandle = Get<int>(r, "VorID");
+                HandleReferenzbeleg = Get<int>(r, "ReferenzBelID");
+                Bearbeiter = Get<string>(r, "Bearbeiter");
+                Liefertermin = Get(r, "Liefertermin", DateTime.MinValue);
+                Bruttobetrag = Get<decimal>(r, "Bruttobetrag");
+                FibuHandle = Get<int>(r, "FibuHandle");
+                VKIstInteressent = Get<short>(r, "Interessent") != 0;
+                VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
+                Wkz = Get(r, "WKz", "EUR");
+                Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
+            }
+            Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle, VorID = VorgangsHandle };
+            Vorgaenge.Clear();
+            using (var cmd = Command("SELECT VorID FROM " + Table + "Vorgaenge WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", handle))
+            using (var r = cmd.ExecuteReader())
+                while (r.Read()) Vorgaenge.Add(new BelegVorgangItem { Mandant = Mandant.Id, BelID = handle, VorID = Convert.ToInt32(r.GetValue(0), CultureInfo.InvariantCulture) });
+            Positionen.Clear();
+            using (var cmd = Command("SELECT * FROM " + PositionTable + " WHERE Mandant = @man AND BelID = @id ORDER BY Position, BelPosID", "man", Mandant.Id, "id", handle))
+            using (var r = cmd.ExecuteReader())
+                while (r.Read())
+                {
+                    var pos = new BelegPosition(this)
+                    {
+                        Handle = Get<int>(r, "BelPosID"),
+                        Positionsnummer = Get<string>(r, "Position"),
+                        Positionstyp = (Positionstyp)Get<int>(r, "Positionstyp", (int)Positionstyp.Artikel),
+                        Artikelnummer = Get<string>(r, "Artikelnummer"),
+                        AuspraegungsHandle = Get<int>(r, "AuspraegungID"),
+                        Bezeichnung1 = Get<string>(r, "Bezeichnung1"),
+                        Mengeneinheit = Get<string>(r, "Mengeneinheit"),
+                        Menge = Get<decimal>(r, "Menge"),
+                        MengeBasis = Get<decimal>(r, "MengeBasis"),
+                        Einzelpreis = Get<decimal>(r, "Einzelpreis"),
+                        VorgangspositionsHandle = Get<int>(r, "VorPosID"),
+                        HandleReferenz = Get<int>(r, "ReferenzBelPosID"),
+                        Liefertermin = Get(r, "Liefertermin", DateTime.MinValue)
+                    };
+                    Positionen.Add(pos);
+                }
+            return true;
+        }
+
+        public bool Validate()
+        {
+            if (Belegart == null) Errors.AppendError(25020, "Keine Belegart.");
+            if (string.IsNullOrEmpty(A0Konto)) Errors.AppendError(25020, "Kein Konto.");
+            return Errors.NumberOfErrors == 0;
+        }
+
+        public void Calculate(bool mitPositionen = true)
+        {
+            if (mitPositionen) foreach (var p in Positionen) p.Calculate();
+            Bruttobetrag = Positionen.Sum(p => p.Gesamtpreis);
+        }
+
+        public void Renumber()
+        {
+            int n = 0;
+            foreach (var p in Positionen) p.Positionsnummer = (++n).ToString(CultureInfo.InvariantCulture);
+        }
+
+        /// <summary>Writes the document and its positions; a new document gets BelID and Belegnummer.
+        /// With <paramref name="abbruchBeiWarnung"/> a warning stops the save.</summary>
+        public bool Save(bool abbruchBeiWarnung = false)
+        {
+            if (Errors.NumberOfErrors > 0 || (abbruchBeiWarnung && Errors.NumberOfWarnings > 0)) return false;
+            var dev = Mandant.MainDevice;
+            dev.GenericConnection.BeginTransaction();
+            try
+            {
+                if (Handle == 0)
+                {
+                    Handle = dev.GetTan(Table, Mandant.Id);
+                    Belegnummer = dev.GetTan(Table + "." + Belegart?.Kennzeichen, Mandant.Id);
+                }
+                if (Belegjahr == 0) Belegjahr = (short)Belegdatum.Year;
+                if (Periode == 0) Periode = Belegdatum.Year * 1000 + Belegdatum.Month;
+                Command("DELETE FROM " + Table + " WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
+                Command("INSERT INTO " + Table + " (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, Liefertermin, Bruttobetrag, FibuHandle, WKz) "
+                        + "VALUES (@man, @id, @kz, @nr, @datum, @jahr, @per, @konto, @vor, @ref, @bearb, @lt, @brutto, @fibu, @wkz)",
+                    "man", Mandant.Id, "id", Handle, "kz", Belegart?.Kennzeichen, "nr", Belegnummer, "datum", Belegdatum, "jahr", Belegjahr, "per", Periode,
+                    "konto", A0Konto, "vor", VorgangsHandle, "ref", HandleReferenzbeleg, "bearb", Bearbeiter, "lt", Liefertermin == DateTime.MinValue ? (object)null : Liefertermin,
+                    "brutto", Bruttobetrag, "fibu", FibuHandle, "wkz", Wkz).ExecuteNonQuery();
+                if (VorgangsHandle != 0)
+                {
+                    Command("DELETE FROM " + Table + "Vorgaenge WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
+                    Command("INSERT INTO " + Table + "Vorgaenge (Mandant, BelID, VorID) VALUES (@man, @id, @vor)", "man", Mandant.Id, "id", Handle, "vor", VorgangsHandle).ExecuteNonQuery();
+                }
+                Command("DELETE FROM " + PositionTable + " WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
+                foreach (var p in Positionen)
+                {
+                    if (p.Handle == 0) p.Handle = dev.GetTan(PositionTable, Mandant.Id);
+                    Command("INSERT INTO " + PositionTable + " (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, VorPosID, ReferenzBelPosID, Liefertermin) "
+                            + "VALUES (@man, @id, @pos, @nr, @typ, @art, @ausp, @bez, @me, @menge, @mengeb, @ep, @gp, @vorpos, @ref, @lt)",
+                        "man", Mandant.Id, "id", Handle, "pos", p.Handle, "nr", p.Positionsnummer, "typ", (int)p.Positionstyp, "art", p.Artikelnummer, "ausp", p.AuspraegungsHandle,
+                        "bez", p.Bezeichnung1, "me", p.Mengeneinheit, "menge", p.Menge, "mengeb", p.MengeBasis, "ep", p.Einzelpreis, "gp", p.Gesamtpreis, "vorpos", p.VorgangspositionsHandle,
+                        "ref", p.HandleReferenz, "lt", p.Liefertermin == DateTime.MinValue ? (object)null : p.Liefertermin).ExecuteNonQuery();
+                }
+                dev.GenericConnection.CommitTransaction();
+                return true;
+            }
+            catch (Exception ex)
+            {
+                dev.GenericConnection.RollbackTransaction();
+                Errors.AppendException(ex);
+                return false;
+            }
+        }
+
+        /// <summary>Makes this (new) document a document of type <paramref name="belegKennzeichen"/> from source document
+        /// <paramref name="belegHandle"/>: header, process and, with <paramref name="mitPositionen"/>, the positions.</summary>
+        public bool Transform(int belegHandle, string belegKennzeichen, DateTime applicationDate, short applicationYear, bool istVorverkaufsbeleg, bool mitPositionen)
+        {
+            var quelle = new Beleg(Mandant, Erfassungsart);
+            if (!quelle.Load(belegHandle))
+            {
+                quelle.Errors.CopyTo(Errors);
+                return false;
+            }
+            Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, belegKennzeichen);
+            Belegdatum = applicationDate;
+            Belegjahr = applicationYear;
+            A0Konto = quelle.A0Konto;
+            VKRechnungsempfaenger = quelle.VKRechnungsempfaenger;
+            Wkz = quelle.Wkz;
+            Liefertermin = quelle.Liefertermin;
+            VorgangsHandle = quelle.VorgangsHandle;
+            Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, VorID = quelle.VorgangsHandle };
+            HandleReferenzbeleg = belegHandle;
+            BelegHerkunft = Belegherkunft.Transformation;
+            if (mitPositionen) AddBelegPositionen(belegHandle, true);
+            return true;
+        }
+
+        /// <summary>Appends the positions of document <paramref name="belegHandle"/> as new positions referring to them.</summary>
+        public void AddBelegPositionen(int belegHandle, bool mitReferenz)
+        {
+            var quelle = new Beleg(Mandant, Erfassungsart);
+            if (!quelle.Load(belegHandle)) return;
+            foreach (var q in quelle.Positionen.Where(p => p.Positionstyp != Positionstyp.Textinformation))
+            {
+                var p = q.CloneTo(this);
+                if (mitReferenz) p.HandleReferenz = q.Handle;
+                Positionen.Add(p);
+            }
+            Renumber();
+        }
+
+        public void AddBelegTextPositionen(int belegHandle, bool mitReferenz)
+        {
+            var quelle = new Beleg(Mandant, Erfassungsart);
+            if (!quelle.Load(belegHandle)) return;
+            foreach (var q in quelle.Positionen.Where(p => p.Positionstyp == Positionstyp.Textinformation)) Positionen.Add(q.CloneTo(this));
+            Renumber();
+        }
+
+        /// <summary>Appends the positions of the document as reversal (negative quantity) positions.</summary>
+        public void AddStornobelegPositionen(int belegHandle, bool mitReferenz)
+        {
+            var quelle = new Beleg(Mandant, Erfassungsart);
+            if (!quelle.Load(belegHandle)) return;
+            foreach (var q in quelle.Positionen)
+            {
+                var p = q.CloneTo(this);
+                p.Menge = -p.Menge;
+                p.MengeBasis = -p.MengeBasis;
+                if (mitReferenz) p.HandleReferenz = q.Handle;
+                Positionen.Add(p);
+            }
+            Renumber();
+        }
+
+        public void TransformFromAnzahlungsrechnung() { }
+        public void ErmittleProjektAndStornoFlags() { }
+        public void ReadVorgaengeMitProjektData(bool mitProjekt) { }
+        public void PrepareForDataService() { }
+        public void SetVariantendruck() { }
+        public void RefreshSepaMandat(bool a, bool b) { }
+        public void RefreshTexte(int textArt, int ansprechpartnerHandle) { }
+        public void SetLagerplatzzuordnung(bool istVorverkaufsbeleg) { }
+        public void SetProjekt(string projektnummer) => VKProjektnummer = projektnummer;
+        public void SetProjektEigenschaften(string projektnummer) => VKProjektnummer = projektnummer;
+        public void VKChangeBelegartProjekt(Belegart belegart) => Belegart = belegart;
+        public void SetAbweichendesRechnungsKonto(string konto, bool refresh) => VKRechnungsempfaenger = konto;
+
+        /// <summary>Number of positions whose tax code changed; the stand-in keeps the tax codes.</summary>
+        public int RefreshMehrwertsteuer(bool mitPositionen) => 0;
+
+        public bool GetRCPosUeberUnterschreitung(bool pruefen, ref string warnung, ref string fehler) => false;
+
+        public void SetVorgangsHandle(int vorgangsHandle)
+        {
+            VorgangsHandle = vorgangsHandle;
+            if (Hauptvorgang == null) Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle };
+            Hauptvorgang.VorID = vorgangsHandle;
+        }
+
+        public bool SetVorgangsHandleWithCheck(int vorgangsHandle, bool pruefen)
+        {
+            SetVorgangsHandle(vorgangsHandle);
+            return true;
+        }
+
+        /// <summary>Hands the document to accounting (the FiBu handle is the document id).</summary>
+        public bool PelriroUebergabe(DateTime datum)
+        {
+            FibuHandle = Handle;
+            return Command("UPDATE " + Table + " SET FibuHandle = @fibu WHERE Mandant = @man AND BelID = @id", "fibu", FibuHandle, "man", Mandant.Id, "id", Handle).ExecuteNonQuery() > 0;
+        }
+    }
+}

@@ -1,0 +1,170 @@
+// Stand-in for the Renlarex host: a position of a sales/purchase document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).
+// Quantities: MengeBasis = Menge × conversion factor of the position's quantity kind (Mengenart).
+using System;
+using System.Collections.Generic;
+using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Wawi.LagerEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public enum Stuecklistentyp { Keine = 0, Handelsstueckliste = 1, Fertigungsstueckliste = 2, Baukastenstueckliste = 3, OptionalZwangsweise = 4, StRzGeliefert = 5, StRzDynGeliefert = 6 }
+
+    public class BelegVorgangspositionsReferenz
+    {
+        public int Handle { get; set; }
+        public int VorgangspositionsHandle { get; set; }
+        public int ReferenzEbene2 { get; set; }
+        public int ReferenzEbene3 { get; set; }
+        public int ReferenzEbene4 { get; set; }
+        public int ReferenzEbene5 { get; set; }
+        public decimal Menge { get; set; }
+        public decimal MengeBasis { get; set; }
+    }
+
+    public class BelegVorgangspositionsReferenzCollection : List<BelegVorgangspositionsReferenz> { }
+
+    public class BelegPositionVerursacher
+    {
+        public int Handle { get; set; }
+        public decimal MengeBasis { get; set; }
+        public decimal Menge { get; set; }
+    }
+
+    public class BelegPositionVerursacherCollection : List<BelegPositionVerursacher> { }
+
+    public class BelegPosition
+    {
+        public BelegPosition(Beleg parent)
+        {
+            Parent = parent;
+        }
+
+        public Beleg Parent { get; internal set; }
+        public int Handle { get; set; }
+        public int HandleNew => Handle;
+        public int HandleReferenz { get; set; }
+        public string Positionsnummer { get; set; }
+        public Positionstyp Positionstyp { get; set; } = Positionstyp.Artikel;
+        public string Artikelnummer { get; set; }
+        public int AuspraegungsHandle { get; set; }
+        public string Bezeichnung1 { get; set; }
+        public string Langtext { get; set; }
+        public string LangtextHtml { get; set; }
+        public string LangtextRtf { get; set; }
+        public ZubehoerKennung VKZubehoerKennung { get; set; }
+        public string VKZubehoertext { get; set; }
+        public string VKZubehoertextHtml { get; set; }
+        public string VKZubehoertextRtf { get; set; }
+        public short Steuercode { get; set; }
+        public short SteuercodeOld { get; set; }
+        public short SteuercodeKennzeichen { get; set; }
+        /// <summary>The position's key in the document's position collection.</summary>
+        public string CollectionKey { get; internal set; } = System.Guid.NewGuid().ToString("N");
+        public string Mengeneinheit { get; set; }
+        public string BasisMengeneinheit { get; set; }
+        public string HandelMengeneinheit { get; set; }
+        public string VKVerpackungsMengeneinheit { get; set; }
+        public decimal UmrechnungsfaktorHandelME { get; set; } = 1m;
+        public decimal UmrechnungsfaktorLagerME { get; set; } = 1m;
+        public decimal VKUmrechnungsfaktorVerpackungsME { get; set; } = 1m;
+        public short MengeBasisNks { get; set; } = 3;
+        public short MengeHandelNks { get; set; } = 3;
+        public short MengeLagerNks { get; set; } = 3;
+        public short VKMengeVerpackungNks { get; set; } = 3;
+        public ArtikelMengenart Mengenart { get; set; } = ArtikelMengenart.Handelsmengenart;
+        public decimal Menge { get; set; }
+        public decimal MengeBasis { get; set; }
+        public decimal Einzelpreis { get; set; }
+        public decimal Gesamtpreis { get; set; }
+        public DateTime Liefertermin { get; set; }
+        public int Lieferwoche { get; set; }
+        public bool IstErledigt { get; set; }
+        public bool HatLagerfuehrung { get; set; } = true;
+        public decimal GleichgewichtsstatistikGeliefert { get; set; }
+        public int VorgangspositionsHandle { get; set; }
+        public BelegVorgangspositionsReferenzCollection VorgangspositionsReferenzen { get; set; } = new BelegVorgangspositionsReferenzCollection();
+        public bool HatMehrereVorgangspositionsReferenzen => VorgangspositionsReferenzen != null && VorgangspositionsReferenzen.Count > 1;
+        public BelegPositionVerursacherCollection VerursacherCollection { get; set; }
+        public int VKUrsprungsHandle { get; set; }
+        public int VKProjektEKPreisPositionsHandle { get; set; }
+        public int RahmenvertragPosHandleLoad { get; set; }
+        public Stuecklistentyp Stuecklistentyp { get; set; }
+        public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
+        public LagerPositionCollection Lagerplatz { get; set; }
+        public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
+        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag Bag { get; } = new ParameterBag();
+
+        public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
+
+        /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).</summary>
+        public void SetArtikel(string artikelnummer, int auspraegungsHandle)
+        {
+            Artikelnummer = artikelnummer;
+            AuspraegungsHandle = auspraegungsHandle;
+            var man = Parent?.Mandant;
+            if (man == null) return;
+            var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + (artikelnummer ?? string.Empty).Replace("'", "''") + "'";
+            if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0) return;
+            Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
+            BasisMengeneinheit = man.MainDevice.Lookup.GetString("Basismengeneinheit", "ELBELORArtikel", where);
+            if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = BasisMengeneinheit;
+        }
+
+        private decimal Faktor()
+        {
+            switch (Mengenart)
+            {
+                case ArtikelMengenart.Basismengenart: return 1m;
+                case ArtikelMengenart.Lagermengenart: return UmrechnungsfaktorLagerME == 0 ? 1m : UmrechnungsfaktorLagerME;
+                case ArtikelMengenart.Verpackungsmengenart: return (UmrechnungsfaktorHandelME == 0 ? 1m : UmrechnungsfaktorHandelME) * (VKUmrechnungsfaktorVerpackungsME == 0 ? 1m : VKUmrechnungsfaktorVerpackungsME);
+                default: return UmrechnungsfaktorHandelME == 0 ? 1m : UmrechnungsfaktorHandelME;
+            }
+        }
+
+        /// <summary>Base quantity from Menge.</summary>
+        public void RefreshBasismenge(bool runden, int modus) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
+
+        /// <summary>Menge from the base quantity.</summary>
+        public void RefreshMenge(bool runden, int modus) => Menge = Math.Round(MengeBasis / Faktor(), MengeHandelNks);
+
+        /// <summary>Menge of the position's quantity kind for a base quantity.</summary>
+        public decimal get_MengeMitMengenart(decimal mengeBasis, short nks) => Math.Round(mengeBasis / Faktor(), nks);
+
+        public void Calculate() => Gesamtpreis = Math.Round(Menge * Einzelpreis, 2);
+
+        public void RefreshArtikelpreis() { }
+        public void RefreshMittlererEKPreis() { }
+
+        public object get_UserDefinedProperty(string name) => UserProperties[name]?.Value;
+
+        public void SetUserDefinedProperty(string name, object value) => set_UserProperty(name, value);
+
+        public void set_UserProperty(string name, object value)
+        {
+            var f = UserProperties[name];
+            if (f == null) UserProperties.Add(f = new UserDefinedField(name, name, 0, false, null, true, null));
+            f.Value = value;
+        }
+
+        public BelegStuecklisteCollection CloneDataStuecklisteToStueckliste(BelegStuecklisteCollection quelle)
+        {
+            var c = new BelegStuecklisteCollection();
+            if (quelle != null) c.AddRange(quelle);
+            return c;
+        }
+
+        /// <summary>A copy of this position for document <paramref name="ziel"/> (new handle on save).</summary>
+        internal BelegPosition CloneTo(Beleg ziel)
+        {
+            var p = (BelegPosition)MemberwiseClone();
+            p.Parent = ziel;
+            p.Handle = 0;
+            p.CollectionKey = System.Guid.NewGuid().ToString("N");
+            return p;
+        }
+    }
+}

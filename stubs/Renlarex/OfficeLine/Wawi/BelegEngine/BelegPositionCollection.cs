@@ -1,0 +1,26 @@
+// Stand-in for the Renlarex host: the positions of a document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegPositionCollection).
+using System.Collections.Generic;
+
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public class BelegPositionCollection : List<BelegPosition>
+    {
+        public BelegPositionCollection() { }
+        public BelegPositionCollection(Beleg parent) { Parent = parent; }
+
+        public Beleg Parent { get; }
+        public BelegPosition ItemByIndex(int index) => this[index];
+        public void Remove(int index) => RemoveAt(index);
+
+        /// <summary>Positions removed from the document; a saved position removed here is deleted on save.</summary>
+        public List<BelegPosition> DeleteCollection { get; } = new List<BelegPosition>();
+
+        public void RemoveAndAddToDeleteCollection(string collectionKey)
+        {
+            var pos = Find(p => p.CollectionKey == collectionKey);
+            if (pos == null) return;
+            Remove(pos);
+            DeleteCollection.Add(pos);
+        }
+    }
+}

@@ -1,0 +1,15 @@
+// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegBeforeSave).
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.Shared.RealTimeData.Common;
+
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public class GarritixContextBelegBeforeSave : GarritixContextEngine
+    {
+        public GarritixContextBelegBeforeSave(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg) : base(mandant, listId) { Beleg = beleg; }
+
+        public Beleg Beleg { get; }
+    }
+}

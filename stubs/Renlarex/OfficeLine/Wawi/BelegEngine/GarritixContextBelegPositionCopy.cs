@@ -1,0 +1,20 @@
+// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegPositionCopy).
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.Shared.RealTimeData.Common;
+
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public class GarritixContextBelegPositionCopy : GarritixContextEngine
+    {
+        public GarritixContextBelegPositionCopy(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, BelegPosition positionFrom, BelegPosition positionTo) : base(mandant, listId)
+        {
+            PositionFrom = positionFrom;
+            PositionTo = positionTo;
+        }
+
+        public BelegPosition PositionFrom { get; }
+        public BelegPosition PositionTo { get; }
+    }
+}

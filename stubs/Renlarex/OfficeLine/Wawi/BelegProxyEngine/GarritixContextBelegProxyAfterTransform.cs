@@ -1,0 +1,23 @@
+// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyAfterTransform).
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.Shared.RealTimeData.Common;
+
+namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
+{
+    public class GarritixContextBelegProxyAfterTransform : GarritixContextEngine2
+    {
+        public GarritixContextBelegProxyAfterTransform(Beleg zielbeleg, int quellbelegHandle, Beleg quellbeleg)
+            : base(zielbeleg.Mandant, zielbeleg.Erfassungsart == Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.VK ? GarritixDefinitionManager.GarritixListId.BelegProxy_PostTransformVK : GarritixDefinitionManager.GarritixListId.BelegProxy_PostTransformEK)
+        {
+            Beleg = zielbeleg;
+            QuellbelegHandle = quellbelegHandle;
+            Quellbeleg = quellbeleg;
+        }
+
+        public Beleg Beleg { get; }
+        public int QuellbelegHandle { get; }
+        public Beleg Quellbeleg { get; }
+    }
+}

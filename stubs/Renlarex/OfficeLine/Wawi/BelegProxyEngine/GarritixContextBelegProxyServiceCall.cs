@@ -1,0 +1,20 @@
+// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyServiceCall).
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.Shared.RealTimeData.Common;
+
+namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
+{
+    public class GarritixContextBelegProxyServiceCall : GarritixContextEngine
+    {
+        public GarritixContextBelegProxyServiceCall(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg, string serviceCall) : base(mandant, listId)
+        {
+            Beleg = beleg;
+            ServiceCall = serviceCall;
+        }
+
+        public Beleg Beleg { get; }
+        public string ServiceCall { get; }
+    }
+}

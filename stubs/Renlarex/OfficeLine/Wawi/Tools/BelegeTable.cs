@@ -1,0 +1,11 @@
+// Stand-in for the Renlarex host: the table names of the sales/purchase document tables (Renlarex.OfficeLine.Wawi.Tools.BelegeTable).
+namespace Renlarex.OfficeLine.Wawi.Tools
+{
+    public static class BelegeTable
+    {
+        private static string Side(Erfassungsart e) => e == Erfassungsart.Verkauf ? "VK" : "EK";
+        public static string get_Belege(Erfassungsart e, bool mitPositionen) => "KHK" + Side(e) + "Belege" + (mitPositionen ? "Positionen" : string.Empty);
+        public static string get_BelegeVorgaenge(Erfassungsart e) => "KHK" + Side(e) + "BelegeVorgaenge";
+        public static string get_Belegarten(Erfassungsart e) => "KHK" + Side(e) + "Belegarten";
+    }
+}

@@ -1,0 +1,16 @@
+// Stand-in for the Renlarex host: the kind of a document position (Renlarex.OfficeLine.Wawi.Tools.Positionstyp).
+namespace Renlarex.OfficeLine.Wawi.Tools
+{
+    public enum Positionstyp
+    {
+        Artikel = 1,
+        Artikelposition = Artikel,
+        Textinformation = 2,
+        Kommentar = 3,
+        Dienstleistung = 4,
+        Artikelkalkulation = 5,
+        Reserviert = 6,
+        TauschAustauschposition = 7,
+        LagerpositionBiotechnologie = 8
+    }
+}

@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host: ApplicationContext (Renlarex.Shared.RealTimeData.Common).
+namespace Renlarex.Shared.RealTimeData.Common
+{
+    public class ApplicationContext
+    {
+        /// <summary>The caller is an old (non data service) client.</summary>
+        public bool IsLegacyClient { get; set; }
+    }
+}
