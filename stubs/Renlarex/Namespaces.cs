@@ -54,11 +54,9 @@ namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarke
 namespace Renlarex.Core.Tools.Expression { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.Info { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Log { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.LogHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StrComparison { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.StringHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.XmlHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Transform { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.UI { internal static class NamespaceMarker { } }
@@ -68,7 +66,6 @@ namespace Renlarex.Data { internal static class NamespaceMarker { } }
 namespace Renlarex.EH.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.Framework.Data { internal static class NamespaceMarker { } }
 namespace Renlarex.Licensing.OfficeLine { internal static class NamespaceMarker { } }
-namespace Renlarex.Licensing.OfficeLine.LicenseService { internal static class NamespaceMarker { } }
 namespace Renlarex.Localization.Resource { internal static class NamespaceMarker { } }
 namespace Renlarex.MultiUser.OfficeLine { internal static class NamespaceMarker { } }
 namespace Renlarex.Office.Data.DataContracts { internal static class NamespaceMarker { } }
@@ -208,7 +205,6 @@ namespace Renlarex.OfficeLine.Security.Engine { internal static class NamespaceM
 namespace Renlarex.OfficeLine.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.ApplicationFunction { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.ApplicationLibrary { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Shared.ArtikelMengen { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.Base { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.ClientActions { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Shared.Common { internal static class NamespaceMarker { } }

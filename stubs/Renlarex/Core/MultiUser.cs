@@ -13,7 +13,8 @@ namespace Renlarex.Core.MultiUser
         Shared = 2,
         Wait = 3,
         NoWait = 4,
-        Write = Exclusive
+        Write = Exclusive,
+        LockWait = Wait
     }
 
     public class Semaphore : IDisposable
@@ -47,7 +48,7 @@ namespace Renlarex.Core.MultiUser
         }
     }
 
-    public class MultiUserServiceMain
+    public class MultiUserServiceMain : ISemaphoreService
     {
         private static readonly object Lock = new object();
         private static readonly Dictionary<string, List<Semaphore>> Held = new Dictionary<string, List<Semaphore>>(StringComparer.OrdinalIgnoreCase);

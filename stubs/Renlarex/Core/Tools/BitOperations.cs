@@ -1,8 +1,9 @@
-// Stand-in for the Renlarex host: bit flag tests (Renlarex.Core.Tools.BitOperations).
+// Stand-in for the Renlarex host type Renlarex.Core.Tools.BitOperations: flag tests on integer fields.
 namespace Renlarex.Core.Tools
 {
     public static class BitOperations
     {
-        public static bool IsTrue(int value, int flag) => (value & flag) == flag && flag != 0;
+        /// <summary>True when every bit of flag is set in value.</summary>
+        public static bool IsTrue(long value, long flag) => (value & flag) == flag && flag != 0;
     }
 }

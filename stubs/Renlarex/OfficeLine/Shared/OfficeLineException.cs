@@ -1,11 +1,14 @@
-// Stand-in for the Renlarex host: the exception the Office Line engines throw, with a message number (Renlarex.OfficeLine.Shared.OfficeLineException).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Shared.OfficeLineException: an error of the ERP with its
+// message number.
 using System;
 
 namespace Renlarex.OfficeLine.Shared
 {
     public class OfficeLineException : Exception
     {
+        public OfficeLineException() { }
         public OfficeLineException(string message) : base(message) { }
+        public OfficeLineException(string message, Exception inner) : base(message, inner) { }
         public OfficeLineException(int number, string message) : base(message) { Number = number; }
 
         public int Number { get; }

@@ -10,28 +10,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
-    public enum Stuecklistentyp { Keine = 0, Handelsstueckliste = 1, Fertigungsstueckliste = 2, Baukastenstueckliste = 3, OptionalZwangsweise = 4, StRzGeliefert = 5, StRzDynGeliefert = 6 }
-
-    public class BelegVorgangspositionsReferenz
-    {
-        public int Handle { get; set; }
-        public int VorgangspositionsHandle { get; set; }
-        public int ReferenzEbene2 { get; set; }
-        public int ReferenzEbene3 { get; set; }
-        public int ReferenzEbene4 { get; set; }
-        public int ReferenzEbene5 { get; set; }
-        public decimal Menge { get; set; }
-        public decimal MengeBasis { get; set; }
-    }
-
     public class BelegVorgangspositionsReferenzCollection : List<BelegVorgangspositionsReferenz> { }
-
-    public class BelegPositionVerursacher
-    {
-        public int Handle { get; set; }
-        public decimal MengeBasis { get; set; }
-        public decimal Menge { get; set; }
-    }
 
     public class BelegPositionVerursacherCollection : List<BelegPositionVerursacher> { }
 
@@ -166,5 +145,19 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             p.CollectionKey = System.Guid.NewGuid().ToString("N");
             return p;
         }
+        public Renlarex.OfficeLine.Wawi.Tools.Artikelart Artikelart { get; set; }
+        public int BelegHandle { get; set; }
+        public string Bezeichnung2 { get; set; } = string.Empty;
+        public short ChargenPflicht { get; set; }
+        public string Entnahmeverfahren { get; set; } = string.Empty;
+        public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
+        public bool HatChargenPflicht { get; set; }
+        public bool HatLagerplatzzuordnung { get; set; }
+        public bool HatSeriennummernPflicht { get; set; }
+        public bool IstEinzelpreisManuell { get; set; }
+        public int Preiseinheit { get; set; }
+        public int Preisquotient { get; set; }
+        public short SeriennummernPflicht { get; set; }
+        public decimal VKRoherloes { get; set; }
     }
 }

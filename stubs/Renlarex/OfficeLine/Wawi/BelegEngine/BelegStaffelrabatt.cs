@@ -13,5 +13,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal Rabattwert { get; set; }
         public decimal StaffelWert { get; set; }
         public short Sortierung { get; set; }
+        public Beleg Beleg { get; }
     }
 }

@@ -24,5 +24,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool IstSkontierfaehig { get; set; }
         public decimal VKGleichgewichtsstatistikBerechnet { get; set; }
         public bool VKIstSchlussrechnungGleichgewichtsstatistikErfuellt { get; set; }
+        public Beleg Beleg { get; }
+        public decimal StaffelWert { get; set; }
+        public decimal Steuerbetrag { get; set; }
     }
 }

@@ -53,18 +53,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         }
 
         /// <summary>The rows matching every clause parameter.</summary>
-        public System.Collections.Generic.List<TItem> GetList(Renlarex.OfficeLine.Data.Entities.QueryParameterList parameters)
+        public System.Collections.Generic.List<TItem> GetList(QueryParameterList parameters)
         {
-            var ops = new[] { "=", "<>", ">", "<" };
-            var cmd = _device.GenericConnection.NewCommand("SELECT * FROM " + _table + (parameters.Clauses.Count == 0 ? string.Empty
-                : " WHERE " + string.Join(" AND ", parameters.Clauses.Select((c, i) => c.Column + " " + ops[(int)c.Comparison] + " @p" + i))));
-            for (int i = 0; i < parameters.Clauses.Count; i++)
-            {
-                var p = cmd.CreateParameter();
-                p.ParameterName = "@p" + i;
-                p.Value = parameters.Clauses[i].Value ?? DBNull.Value;
-                cmd.Parameters.Add(p);
-            }
+            var cmd = _device.GenericConnection.CreateSqlStringCommand(string.Empty);
+            cmd.CommandText = "SELECT * FROM " + _table + " t WHERE " + parameters.ToWhere(cmd, "t");
             var list = new System.Collections.Generic.List<TItem>();
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) list.Add(Read(r));

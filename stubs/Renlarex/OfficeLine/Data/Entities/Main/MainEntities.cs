@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
     {
         public MainEntities(GenericDevice device)
         {
+            Adapter = device;
+            ArtikelStueckliste = new ArtikelStuecklisteRepository(device);
             VKBelege = new EntityTable<VKBelegeItem>(device, "KHKVKBelege", "BelID", "Mandant");
             EKBelege = new EntityTable<EKBelegeItem>(device, "KHKEKBelege", "Mandant", "BelID");
             VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
@@ -20,6 +22,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
         }
 
+        public GenericDevice Adapter { get; }
+        public ArtikelStuecklisteRepository ArtikelStueckliste { get; }
         public EntityTable<VKBelegeItem> VKBelege { get; }
         public EntityTable<EKBelegeItem> EKBelege { get; }
         public EntityTable<VKBelegartenItem> VKBelegarten { get; }

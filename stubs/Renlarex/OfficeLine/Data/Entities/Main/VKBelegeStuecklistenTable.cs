@@ -1,6 +1,5 @@
 // Stand-in for the Renlarex host: the entity table of sales parts-list lines, whose list query answers a
 // VKBelegeStuecklistenSet (Renlarex.OfficeLine.Data.Entities.Main.VKBelegeStuecklistenTable).
-using Renlarex.OfficeLine.Data.Entities;
 
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
