@@ -28,6 +28,10 @@ namespace belnetor.Shared.Data
         }
 
         public new DataConnection Clone() => (DataConnection)MemberwiseClone();
+
+        /// <summary>Login of the company's DMS archive (030's DMS printing).</summary>
+        public string DmsUser { get; set; }
+        public string DmsPassword { get; set; }
     }
 
     public class DataConnectionEventArgs : EventArgs

@@ -43,6 +43,10 @@ namespace belnetor.Shared.Data
 
         public FromSage.ArtikelMengenart ColliMengeArt { get; set; }
 
+        public decimal MengeEkUmrechnung { get; set; } = 1;
+        public short MengeEkNks { get; set; }
+        public string MengeEkMe { get; set; }
+
 
         /// <summary>
         /// Berechnet die Menge in der Zielmengeneinheit anhand der Basismenge
@@ -78,6 +82,15 @@ namespace belnetor.Shared.Data
             artikel.Verkaufsmengeneinheit, artikel.UmrechnungsfaktorVK, artikel.DezimalstellenVK,
             artikel.VerpackungseinheitVK, artikel.UmrechnungsfaktorVPVK, artikel.DezimalstellenVK, artikel.ColliMengeArt)
         {
+        }
+
+        /// <summary>Base unit and purchase unit (quantity kind AK_mengeneinheit), as a disposition line has them.</summary>
+        public MengenCalculator(string basisMe, short? nksBasis, string ekMe, decimal? umrechnungEk, short? nksEk)
+            : this(basisMe, nksBasis, null, null, null, null, null, null, null, null, null)
+        {
+            MengeEkMe = ekMe;
+            MengeEkUmrechnung = (umrechnungEk ?? 0) == decimal.Zero ? 1 : umrechnungEk ?? 0;
+            MengeEkNks = nksEk ?? 0;
         }
 
         public MengenCalculator(string basisMe, short? nksBasis,
@@ -148,6 +161,8 @@ namespace belnetor.Shared.Data
                     // The packaging factor is relative to the sales unit, so it is chained: sales
                     // factor 12 and packaging factor 5 give 60 base units per package.
                     return new MengenartItem() { Me = this.MengeVpMe, Umrechnung = this.MengeVkUmrechnung * this.MengeVpUmrechnung, Nks = this.MengeVkNks };
+                case FromSage.ArtikelMengenart.AK_mengeneinheit:
+                    return new MengenartItem() { Me = this.MengeEkMe, Umrechnung = this.MengeEkUmrechnung, Nks = this.MengeEkNks };
                 default:
                     throw new ArgumentOutOfRangeException(nameof(mengeart));
             }

@@ -24,9 +24,12 @@ namespace belnetor.Shared.FromSage
         VpMenge = Verpackungsmenge,
         Verpackungseinheit = Verpackungsmenge,
         Verpackungsmengeneinheit = Verpackungsmenge,
+        Verpackungsmengenart = Verpackungsmenge,
         Lagermenge = 3,
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
-        Lagermengeneinheit = Lagermenge
+        Lagermengeneinheit = Lagermenge,
+        Einkaufsmenge = 4,
+        AK_mengeneinheit = Einkaufsmenge
     }
 }
