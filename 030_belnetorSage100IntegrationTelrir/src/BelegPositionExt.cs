@@ -251,7 +251,7 @@ namespace belnetor.Sage100.Integration.Telrirel
             RecalcMenge(belegPosition, man, recalcVpMenge);
         }
 
-        public static void RecalcMenge(this BelegPosition belegPosition, Mandant man, bool recalcVpMenge)
+        public static void RecalcMenge(this BelegPosition belegPosition, Mandant man, bool recalcVpMenge = true)
         {
             if (recalcVpMenge)
             {

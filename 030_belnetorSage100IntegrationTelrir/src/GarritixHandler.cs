@@ -179,7 +179,7 @@ namespace belnetor.Sage100.Integration.Telrirel
         /// </summary>
         private static void EkBelegBeforeSave(Renlarex.OfficeLine.Engine.Mandant mandant, Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg)
         {
-            TelrirelBelegLagerHelper belegNachweisHelper = new TelrirelBelegLagerHelper(mandant, beleg);
+            AbfBelegLagerHelper belegNachweisHelper = new AbfBelegLagerHelper(mandant, beleg);
             belegNachweisHelper.ReplenishInventoryTemporarily(mandant);
         }
 
@@ -191,7 +191,7 @@ namespace belnetor.Sage100.Integration.Telrirel
 
         private static void EkBelegSave(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg)
         {
-            TelrirelBelegLagerHelper belegLagerHelper = TelrirelBelegLagerHelper.GetTelrirelBelegLagerHelper(beleg);
+            AbfBelegLagerHelper belegLagerHelper = AbfBelegLagerHelper.GetAbfBelegLagerHelper(beleg);
             // The helper can be null, for example when no top-up was made for this document, so
             // the call is skipped.
             belegLagerHelper?.ReplenishInventoryTemporarilyDelete();

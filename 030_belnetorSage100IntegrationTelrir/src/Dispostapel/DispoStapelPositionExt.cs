@@ -8,6 +8,7 @@ using belnetor.Sage100.Integration.Telrirel.Properties;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Integration.Telrirel.Dispostapel
 {

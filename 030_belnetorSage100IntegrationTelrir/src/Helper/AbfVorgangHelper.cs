@@ -63,7 +63,7 @@ namespace belnetor.Sage100.Integration.Telrirel.Helper
             // Sets the flag in memory and also writes it through the data classes, for both the
             // process position and the document position.
             belPos.IstErledigt = true;
-            AbfVorgangData.VorgangPositionenErledigen(mandant, new[] { belPos.VorgangspositionsHandle }, belPos.Parent.Erfassungsart);
+            TelrirelVorgangData.VorgangPositionenErledigen(mandant, new[] { belPos.VorgangspositionsHandle }, belPos.Parent.Erfassungsart);
             AbfBelegPositionData.BelegPositionErledigen(mandant, new[] { belPos.HandleNew }, belPos.Parent.Erfassungsart);
         }
         

@@ -24,6 +24,7 @@ namespace Renlarex.Core.Tools
         }
 
         public object GetValue(int id, bool allUsers) => GetValue(id);
+        public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
 
         /// <summary>The company settings that hold for every user.</summary>
         public MandantProperties PropertiesAllUsers => new MandantProperties(this);

@@ -24,5 +24,6 @@ namespace Renlarex.Core.Tools
         /// <summary>A date on or after 1900-01-01 (the host's empty date is before).</summary>
         public static bool IsValidDate(object value) => IsDate(value) && ConversionHelper.ToDateTime(value) >= Min;
         public static bool IsValidDateTime(object value) => IsValidDate(value);
+        public static bool IsValidDate(this DateTime value) => IsValidDate((object)value);
     }
 }

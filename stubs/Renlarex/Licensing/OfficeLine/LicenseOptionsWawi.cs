@@ -4,6 +4,7 @@ namespace Renlarex.Licensing.OfficeLine
     public enum LicenseOptionsWawi
     {
         Pps = 1024,
-        LimitiertVariantesEin = 2048
+        LimitiertVariantesEin = 2048,
+        ERPAnbindung = 4096
     }
 }

@@ -55,6 +55,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool IstErfuellt { get; set; }
     }
 
+    /// <summary>The project of a document.</summary>
+    public class BelegProjekt
+    {
+        public string Projektnummer { get; set; }
+    }
+
     public class Beleg
     {
         public Beleg(Mandant mandant, Erfassungsart erfassungsart) : this(mandant, erfassungsart, false) { }
@@ -80,6 +86,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int Handle { get; set; }
         public int Belegnummer { get; set; }
         public string Kennzeichen => Belegart?.Kennzeichen;
+        public string Bezeichnung => Belegart?.Bezeichnung;
+        public BelegProjekt Projekt => new BelegProjekt { Projektnummer = VKProjektnummer };
         public string BelegnummerFormatiert => Belegnummer.ToString(CultureInfo.InvariantCulture);
         public Belegart Belegart { get; set; }
         public DateTime Belegdatum { get; set; }

@@ -105,10 +105,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         }
 
         /// <summary>Base quantity from Menge.</summary>
-        public void RefreshBasismenge(bool runden, int modus) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
+        public void RefreshBasismenge(bool runden, int modus = 0) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
 
         /// <summary>Menge from the base quantity.</summary>
-        public void RefreshMenge(bool runden, int modus) => Menge = Math.Round(MengeBasis / Faktor(), MengeHandelNks);
+        public void RefreshMenge(bool runden, int modus = 0) => Menge = Math.Round(MengeBasis / Faktor(), MengeHandelNks);
 
         /// <summary>Menge of the position's quantity kind for a base quantity.</summary>
         public decimal get_MengeMitMengenart(decimal mengeBasis, short nks) => Math.Round(mengeBasis / Faktor(), nks);

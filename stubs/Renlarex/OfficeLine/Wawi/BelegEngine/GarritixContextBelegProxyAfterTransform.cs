@@ -1,10 +1,10 @@
-// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyAfterTransform).
+// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegProxyAfterTransform).
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.Shared.RealTimeData.Common;
 
-namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class GarritixContextBelegProxyAfterTransform : GarritixContextEngine2
     {
