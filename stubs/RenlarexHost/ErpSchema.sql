@@ -1100,3 +1100,292 @@ CREATE TABLE ELBELORDmsDocumentLink (
     DmsID varchar(50) NULL
 )
 GO
+-- 030 belnetor.Sage100.Integration.Telrirel: sales/purchase documents (head, positions, types, processes), accounting
+-- open items (KHKOP*), disposition stack and lines, document texts; the KHK* names of the document tables as views.
+ALTER TABLE ELBELORVKBelege ADD Belegnummer int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegdatum datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegjahr smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Periode int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegart smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0Empfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD VorID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD ReferenzBelID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Bearbeiter varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Bruttobetrag decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD FibuHandle int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD WKz varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD SaveStatus smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RabattAbsolut1 smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RabattAbsolut2 smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Interessent smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Kommissionierungsfreigabe smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0EinmalkundeAdrNr int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Position varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Positionstyp smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Mengeneinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Menge decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Einzelpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Gesamtpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD IstErledigt smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Bezeichnung varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Nummernkreis varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Projekt smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GG smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGGeliefert smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGGeliefertWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnet smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnetWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGRetour smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGRetourWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGKommissionGeliefert smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegdatum datetime NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegjahr smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Periode int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegart smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Empfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD VorID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD ReferenzBelID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Bearbeiter varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Bruttobetrag decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD FibuHandle int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD WKz varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD SaveStatus smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RabattAbsolut1 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RabattAbsolut2 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Position varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Positionstyp smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Mengeneinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Menge decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Einzelpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Gesamtpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD IstErledigt smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Bezeichnung varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Nummernkreis varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Projekt smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GG smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGGeliefert smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGGeliefertWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGBerechnet smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGBerechnetWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGRetour smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGRetourWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGKommissionGeliefert smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
+GO
+CREATE TABLE KHKOPHauptsatz (
+    Mandant smallint NOT NULL,
+    TAN int NOT NULL,
+    Kto varchar(255) NULL,
+    Adresse int NULL,
+    Belegnummer varchar(255) NULL,
+    Betrag decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, TAN)
+)
+GO
+CREATE TABLE KHKOPNebensatz (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Periode int NULL,
+    Betrag decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+CREATE TABLE ELBELORDispoStapel (
+    Mandant smallint NOT NULL,
+    Stapelkennung varchar(255) NOT NULL,
+    Stapeltyp smallint NULL,
+    Dispotermin datetime NULL,
+    Dispowoche int NULL,
+    Bestelltermin datetime NULL,
+    Bestellwoche int NULL,
+    Gebindefaktor smallint NULL,
+    Mindestbestellmenge smallint NULL,
+    PRIMARY KEY (Mandant, Stapelkennung)
+)
+GO
+CREATE TABLE ELBELORDispoStapelPositionen (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Stapelkennung varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Lieferant varchar(255) NULL,
+    Bestellnummer varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Referenzbezeichnung1 varchar(255) NULL,
+    Referenzbezeichnung2 varchar(255) NULL,
+    Dimensionstext varchar(255) NULL,
+    Langtext varchar(max) NULL,
+    Sprache varchar(255) NULL,
+    Bestelltermin datetime NULL,
+    Bestellwoche int NULL,
+    Liefertermin datetime NULL,
+    Lieferwoche int NULL,
+    Wiederbeschaffungszeit smallint NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeBasisEinheit varchar(255) NULL,
+    MengeBasisNKS smallint NULL,
+    MengeEKEinheit varchar(255) NULL,
+    MengeEKUmrechnung decimal(21,8) NULL,
+    MengeEKNKS smallint NULL,
+    MengeEKMindest decimal(21,8) NULL,
+    MengeEKGebinde decimal(21,8) NULL,
+    Einzelpreis decimal(21,8) NULL,
+    EinzelpreisNks smallint NULL,
+    Preiseinheit int NULL,
+    Rabatt decimal(21,8) NULL,
+    Gesamtpreis decimal(21,8) NULL,
+    GesamtpreisIntern decimal(21,8) NULL,
+    WKz varchar(255) NULL,
+    Besteuerung smallint NULL,
+    EULand varchar(255) NULL,
+    EUUStID varchar(255) NULL,
+    Steuerklasse smallint NULL,
+    Erloescode smallint NULL,
+    ErloescodeLieferant smallint NULL,
+    Kostenstelle varchar(255) NULL,
+    Kostentraeger varchar(255) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORDispoArtikel (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    Type smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    Menge decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, BelPosID, Type)
+)
+GO
+CREATE VIEW KHKEKBelege AS SELECT * FROM ELBELOREKBelege
+GO
+CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO
+CREATE VIEW KHKEKBelegePositionen AS SELECT * FROM ELBELOREKBelegePositionen
+GO
+CREATE VIEW KHKVKBelegeVorgaenge AS SELECT * FROM ELBELORVKBelegeVorgaenge
+GO
+CREATE VIEW KHKEKBelegeVorgaenge AS SELECT * FROM ELBELOREKBelegeVorgaenge
+GO
+CREATE VIEW KHKVKVorgaenge AS SELECT * FROM ELBELORVKVorgaenge
+GO
+CREATE VIEW KHKEKBelegarten AS SELECT * FROM ELBELOREKBelegarten
+GO
+CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePositionen
+GO
+CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
+GO

@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... [--then <Method> [arg|$result]...] | sql <statement>");
                 return 2;
             }
 
@@ -82,7 +82,11 @@ namespace RenlarexHost
                         case "garritix": rc = FireGarritix(man, cmdArgs); break;
                         case "macro": rc = RunMacro(man, assemblies, cmdArgs); break;
                         case "call": rc = RunCall(man, assemblies, cmdArgs); break;
-                        case "invoke": rc = Invoke(man, cmdArgs); break;
+                        case "invoke":
+                            // several calls: invoke A args --then B args; "$result" passes the previous call's result
+                            foreach (var call in Segments(cmdArgs, "--then"))
+                                if ((rc = Invoke(man, call)) != 0) break;
+                            break;
                         case "sql": rc = Sql(man, string.Join(" ", cmdArgs)); break;
                         default: Console.Error.WriteLine("unknown command " + rest[0]); return 2;
                     }
@@ -97,6 +101,21 @@ namespace RenlarexHost
                 return 1;
             }
         }
+
+        private static IEnumerable<List<string>> Segments(List<string> args, string separator)
+        {
+            var cur = new List<string>();
+            foreach (var a in args)
+            {
+                if (a == separator) { yield return cur; cur = new List<string>(); }
+                else cur.Add(a);
+            }
+            yield return cur;
+        }
+
+        /// <summary>The open company and the result of the previous invoke (argument "$result").</summary>
+        private static Mandant _man;
+        private static object _last;
 
         private static Dictionary<string, string> Pairs(IEnumerable<string> args) =>
             args.Where(a => a.Contains("=")).ToDictionary(a => a.Substring(0, a.IndexOf('=')), a => a.Substring(a.IndexOf('=') + 1), StringComparer.OrdinalIgnoreCase);
@@ -138,9 +157,12 @@ namespace RenlarexHost
         private static int FireGarritix(Mandant man, List<string> args)
         {
             var id = GarritixDefinitionManager.ParseListId(args[0]);
-            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man) : new GarritixContextEngine(man, id);
+            Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg = null;
+            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
+                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg) ?? new GarritixContextEngine(man, id);
             foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
             var ok = GarritixDefinitionManager.Fire(ctx);
+            DocumentContexts.After(id, ctx, ok, beleg);
             Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
             if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
             return ok ? 0 : 3;
@@ -177,6 +199,7 @@ namespace RenlarexHost
         /// open company's; the others take the command-line arguments in order.</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
+            _man = man;
             int dot = args[0].LastIndexOf('.');
             var typeName = args[0].Substring(0, dot);
             var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
@@ -201,6 +224,7 @@ namespace RenlarexHost
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
                 var result = m.Invoke(null, call);
+                _last = result;
                 Console.WriteLine(args[0] + " = " + Show(result));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
@@ -224,6 +248,14 @@ namespace RenlarexHost
 
         private static object Convert(string s, Type t)
         {
+            if (s == "$result") return _last;
+            if (t == typeof(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg))
+            {
+                // a document of the company: VK:<BelID> or EK:<BelID>
+                var b = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(_man, s.StartsWith("EK", StringComparison.OrdinalIgnoreCase) ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
+                if (!b.Load(int.Parse(s.Substring(s.IndexOf(':') + 1), CultureInfo.InvariantCulture))) throw new ArgumentException("document " + s + " not found");
+                return b;
+            }
             if (t == typeof(string)) return s;
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
@@ -245,6 +277,7 @@ namespace RenlarexHost
         private static string Show(object o)
         {
             if (o == null) return "null";
+            if (o is Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg) return DocumentContexts.Describe(beleg);
             if (o is string s) return "\"" + s + "\"";
             if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";

@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host: document functions (Renlarex.OfficeLine.Wawi.BelegBasic.BelegFunctions). Deleting the
-// accounting (FiBu) side of a document removes its open items (KHKOPHauptsatz/KHKOPNebensatz rows of the FiBu handles).
+// accounting (FiBu) side of a document removes its open items (the KHKOPHauptsatz/KHKOPNebensatz rows whose TAN is one of the FiBu handles).
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
@@ -17,7 +17,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
                     using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
                     {
                         cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
-                        cmd.CommandText = "DELETE FROM " + table + " WHERE Mandant = @m AND OPNummer = @h";
+                        cmd.CommandText = "DELETE FROM " + table + " WHERE Mandant = @m AND " + (table == "KHKOPHauptsatz" ? "TAN" : "Tan") + " = @h";
                         Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
                         Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "h", handle);
                         cmd.ExecuteNonQuery();

@@ -80,7 +80,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool SetHandles { get; set; } = true;
         public bool SetPreisData { get; set; } = true;
 
-        internal string Table => Erfassungsart == Erfassungsart.Verkauf ? "KHKVKBelege" : "KHKEKBelege";
+        internal string Table => Erfassungsart == Erfassungsart.Verkauf ? "ELBELORVKBelege" : "ELBELOREKBelege";
         internal string PositionTable => Table + "Positionen";
 
         public int Handle { get; set; }

@@ -16,5 +16,7 @@ namespace Renlarex.Shared.RealTimeData.Common
 
         public bool ContainsField(string name) => _fields.ContainsKey(name);
         public void Fill(string name, object value) => _fields[name] = value;
+
+        public override string ToString() => string.Join(", ", System.Linq.Enumerable.Select(_fields, f => f.Key + "=" + f.Value));
     }
 }
