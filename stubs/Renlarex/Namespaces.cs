@@ -51,7 +51,6 @@ namespace Renlarex.Core.SystemUtilities { internal static class NamespaceMarker 
 namespace Renlarex.Core.Tools { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.COMInteropHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.Expression { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Log { internal static class NamespaceMarker { } }

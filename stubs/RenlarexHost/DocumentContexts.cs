@@ -11,7 +11,7 @@ using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
-using Renlarex.Shared.RealTimeData.Common;
+using Renlarex.Core.Data;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
 namespace RenlarexHost
@@ -72,7 +72,7 @@ namespace RenlarexHost
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
                 Console.WriteLine("save: " + (beleg.Save() ? "done" : "failed " + beleg.Errors.GetDescriptionSummary()));
             Console.WriteLine(Describe(beleg));
-            if (PrintContainer != null) Console.WriteLine("  container: " + PrintContainer);
+            if (PrintContainer != null) Console.WriteLine("  container: " + string.Join(", ", PrintContainer.FieldEntries.Select(f => f.Key + "=" + f.Value)));
         }
 
         public static string Describe(Beleg b)

@@ -1051,6 +1051,137 @@ CREATE VIEW KHKVKBelegarten AS SELECT * FROM ELBELORVKBelegarten
 GO
 CREATE VIEW KHKEKVorgaenge AS SELECT * FROM ELBELOREKVorgaenge
 GO
+-- 003 belnetor.Disposition, 001 belnetor.AbsatzplanKI, 005 (disposition task)
+GO
+CREATE TABLE ELBELORDispoArtikel (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    BelPosID int NOT NULL,
+    VorPosID int NULL,
+    Type smallint NOT NULL,
+    Liefertermin datetime NULL,
+    Lieferwoche int NULL,
+    Menge decimal(19,6) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, BelPosID, Type)
+)
+GO
+-- 010 (belnetor.Mde)
+CREATE TABLE USysSetup (
+    Tree varchar(255) NOT NULL,
+    Token varchar(255) NOT NULL,
+    Property varchar(255) NOT NULL,
+    [Value] varchar(max) NULL,
+    PRIMARY KEY (Tree, Token, Property)
+)
+GO
+-- 024, 025, 027 (RENROZO batches and serial numbers): batch TANs, special releases, feedback batches/serials, release tracking columns
+GO
+CREATE TABLE dalnoViaTan (
+    Mandant smallint NOT NULL,
+    [Key] varchar(255) NOT NULL,
+    Tan int NOT NULL,
+    PRIMARY KEY (Mandant, [Key])
+)
+GO
+CREATE TABLE dalnoViaSonderfreigaben (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Sonderfreigabe int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    FreigabeBearbeiter varchar(255) NULL,
+    FreigabeDatum datetime NULL,
+    Aktiv smallint NULL,
+    StatusDatum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, Charge, Sonderfreigabe)
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenChargen (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Menge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, RueckmeldungID, Charge)
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenSerienNr (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    PRIMARY KEY (Mandant, RueckmeldungID, Seriennummer)
+)
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumZeitStart datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Meldung varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Kommentar varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD MitPaletten smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD NurPalettenInBestand smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Rekursiv smallint NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD StatusBenutzer varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Benutzer varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Grund int NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD GrundBezeichnung varchar(255) NULL
+GO
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD Massnahme varchar(255) NULL
+GO
+-- 025: batch analyses
+GO
+CREATE TABLE dalnoViaAnalysen (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Charge varchar(255) NULL,
+    AnalysenReferenz varchar(255) NULL,
+    AnalysenReferenzBezeichnung varchar(255) NULL,
+    MerkmalID int NULL,
+    Bezeichnung varchar(255) NULL,
+    MerkmalGruppe int NULL,
+    Testmethode varchar(255) NULL,
+    Bemerkungen varchar(255) NULL,
+    Bearbeiter varchar(255) NULL,
+    Datum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    StatusDatum datetime NULL,
+    AnalysenID int NOT NULL,
+    ProbenPalette varchar(255) NULL,
+    ProbenQuelle varchar(255) NULL,
+    IstwertNum decimal(21,8) NULL,
+    SollwertNum decimal(21,8) NULL,
+    ToleranzAbsolutMinNum decimal(21,8) NULL,
+    ToleranzAbsolutMaxNum decimal(21,8) NULL,
+    IstwertText varchar(255) NULL,
+    SollwertText varchar(255) NULL,
+    ToleranzAbsolutMinText varchar(255) NULL,
+    ToleranzAbsolutMaxText varchar(255) NULL,
+    IstwertDate datetime NULL,
+    SollwertDate datetime NULL,
+    ToleranzAbsolutMinDate datetime NULL,
+    ToleranzAbsolutMaxDate datetime NULL,
+    Bewertung decimal(21,8) NULL,
+    WiederholungsID int NULL,
+    WiederholungsTyp varchar(255) NULL,
+    UrsprungsAnalysenID int NULL,
+    UrsprungsAnalysenText varchar(255) NULL,
+    ReferenceAnalysenID int NULL,
+    IstwertOperator varchar(255) NULL,
+    IstAusserToleranz smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, AnalysenID)
+)
+GO
 -- 031 belnetor.Sage100.Integration.Dms: the DMS archive (configurations, documents, type mappings) and document links.
 GO
 CREATE TABLE USysDMSArchiveConfiguration (
@@ -1192,8 +1323,6 @@ ALTER TABLE ELBELORVKBelegarten ADD GGKommissionGeliefert smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
 GO
-ALTER TABLE ELBELORVKBelegarten ADD LagerbuchungWirkung smallint NULL
-GO
 ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
@@ -1280,8 +1409,6 @@ ALTER TABLE ELBELOREKBelegarten ADD GGKommissionGeliefert smallint NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
 GO
-ALTER TABLE ELBELOREKBelegarten ADD LagerbuchungWirkung smallint NULL
-GO
 ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
 GO
 CREATE TABLE KHKOPHauptsatz (
@@ -1362,17 +1489,6 @@ CREATE TABLE ELBELORDispoStapelPositionen (
     PRIMARY KEY (Mandant, ID)
 )
 GO
-CREATE TABLE ELBELORDispoArtikel (
-    Mandant smallint NOT NULL,
-    BelPosID int NOT NULL,
-    Type smallint NOT NULL,
-    Artikelnummer varchar(255) NULL,
-    Menge decimal(21,8) NULL,
-    PRIMARY KEY (Mandant, BelPosID, Type)
-)
-GO
-CREATE VIEW KHKEKBelege AS SELECT * FROM ELBELOREKBelege
-GO
 CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
 GO
 CREATE VIEW KHKEKBelegePositionen AS SELECT * FROM ELBELOREKBelegePositionen
@@ -1383,9 +1499,330 @@ CREATE VIEW KHKEKBelegeVorgaenge AS SELECT * FROM ELBELOREKBelegeVorgaenge
 GO
 CREATE VIEW KHKVKVorgaenge AS SELECT * FROM ELBELORVKVorgaenge
 GO
-CREATE VIEW KHKEKBelegarten AS SELECT * FROM ELBELOREKBelegarten
-GO
 CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePositionen
 GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
+
+GO
+-- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
+-- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
+GO
+CREATE TABLE ELBELORLagerbewegungsarten (
+    Mandant smallint NOT NULL,
+    Bewegungsart varchar(20) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    Bestandswirkung smallint NULL,
+    PRIMARY KEY (Mandant, Bewegungsart)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungen (
+    Mandant smallint NOT NULL,
+    BuchungsID int NOT NULL,
+    Job int NULL,
+    Bewegungsart varchar(20) NULL,
+    Bestandswirkung smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    HerkunftsLPKennung int NULL,
+    ZielLPKennung int NULL,
+    BestandsID int NULL,
+    MengeLager decimal(19,6) NULL,
+    MengeBasis decimal(19,6) NULL,
+    Einstandspreis decimal(19,6) NULL,
+    Einzelpreis decimal(19,6) NULL,
+    Referenz varchar(255) NULL,
+    Memo varchar(max) NULL,
+    Bewegungsdatum datetime NULL,
+    Jahr smallint NULL,
+    Benutzer varchar(128) NULL,
+    Status smallint NULL,
+    Intern smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, BuchungsID)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbuchungenJobs (
+    Mandant smallint NOT NULL,
+    Job int NOT NULL,
+    Erfassungsdatum datetime NULL,
+    Belegjahr smallint NULL,
+    Benutzer varchar(128) NULL,
+    Standardtext varchar(255) NULL,
+    PRIMARY KEY (Mandant, Job)
+)
+GO
+CREATE TABLE ELBELORLagerplatzbestaendeChargen (
+    Mandant smallint NOT NULL,
+    BestandsID int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    Menge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, BestandsID, Charge)
+)
+GO
+CREATE TABLE ELBELORAdressenVerweise (
+    Mandant smallint NOT NULL,
+    Adresse int NOT NULL,
+    Kategorie int NOT NULL,
+    Verweis varchar(255) NOT NULL
+)
+GO
+ALTER TABLE KHKIVBelege ADD Inventurmethode smallint NULL
+GO
+ALTER TABLE KHKIVBelege ADD USER_MDEInventurmethode smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Position int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Lagerkennung varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Dimension1 int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Dimension2 int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Dimension3 int NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD InventurmethodePos smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Lagermengeneinheit varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Buchbestand decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Differenz decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD LetzterEK decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD MittlererEK decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD KalkulatorischerEK decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Bewertungssatz decimal(19,6) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Chargenpflichtig smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Seriennrpflichtig smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD EANNummer varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Sperrstatus smallint NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD Entnahmeverfahren varchar(50) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD EditFlag smallint NULL
+GO
+CREATE TABLE KHKIVBelegePositionenHistorie (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    PlatzID int NULL,
+    Istbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionenChargen (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePosChargenHistorie (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Charge varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionenSerienNr (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePosSerienNrHistorie (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    BestandsID int NOT NULL,
+    IVBestandsID int NOT NULL,
+    Gezaehlt decimal(19,6) NULL,
+    Lagerbestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegePositionenZugaenge (
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NOT NULL,
+    BestandsID int NOT NULL,
+    Bestand decimal(19,6) NULL
+)
+GO
+CREATE TABLE KHKIVBelegeKorrekturen (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    ZaehllisteID int NOT NULL,
+    Position int NULL,
+    Korrekturart int NULL,
+    Beschreibung varchar(255) NULL,
+    Datum datetime NULL,
+    Benutzer varchar(128) NULL
+)
+GO
+-- 035 (print processes, print marks), 014, 040: ERP tables the print engine, the Excel export and the RealTimeData macros use.
+GO
+CREATE TABLE ELBELORDruckprozesse2 (
+    TAN int NOT NULL,
+    Mandant smallint NOT NULL,
+    Typ smallint NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    Variante varchar(255) NULL,
+    PRIMARY KEY (TAN, Mandant)
+)
+GO
+CREATE TABLE ELBELORDruckprozesseBelegarten2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckprozessTAN int NOT NULL,
+    Belegkennzeichen varchar(255) NOT NULL,
+    IstStandard smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelege2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckprozessTAN int NOT NULL,
+    Druckindex smallint NULL,
+    Bemerkung varchar(255) NULL,
+    BerichtName varchar(255) NULL,
+    Druckmodus smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    IstHauptbeleg smallint NULL,
+    IstErstesExemplarEinOriginal smallint NULL,
+    abaBerichtTyp smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelegeBenutzer2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckbelegTAN int NOT NULL,
+    UserName varchar(255) NULL,
+    ComputerName varchar(255) NULL,
+    Drucker1 varchar(255) NULL,
+    Drucker2 varchar(255) NULL,
+    Drucker3 varchar(255) NULL,
+    Papierschacht1 varchar(255) NULL,
+    Papierschacht2 varchar(255) NULL,
+    Papierschacht3 varchar(255) NULL,
+    MitHintergrundbild smallint NULL,
+    DruckerzuordnungAktiv smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckbelegeKennzeichen (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Typ smallint NOT NULL,
+    Druckbeleg smallint NOT NULL,
+    BerichtName varchar(255) NOT NULL,
+    DruckbelegTAN int NULL,
+    Druckindex smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    Druckkennzeichen smallint NULL,
+    Datum datetime NULL,
+    Mitarbeiter varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID, Typ, Druckbeleg, BerichtName)
+)
+GO
+CREATE TABLE USysMetadataCache (
+    ResourceType varchar(255) NOT NULL,
+    Name varchar(255) NOT NULL,
+    Language varchar(10) NOT NULL,
+    KeyValue varchar(255) NOT NULL,
+    Title varchar(255) NULL,
+    PartnerId varchar(255) NOT NULL,
+    PackageId varchar(255) NOT NULL,
+    GroupName varchar(255) NULL,
+    PRIMARY KEY (ResourceType, KeyValue, Language, PartnerId, PackageId)
+)
+GO
+CREATE TABLE tblPrintMain (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    PrintPosType int NULL,
+    InfodruckID int NULL,
+    InfodruckDatum datetime NULL,
+    PRIMARY KEY (ConnID, ID)
+)
+GO
+ALTER TABLE ELBELORVKBelege ADD Status smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Druckprozess int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD LagerJobID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Status smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Druckprozess int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD LagerJobID int NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+CREATE VIEW KHKEKBelege AS SELECT * FROM ELBELOREKBelege
+GO
+CREATE VIEW KHKEKBelegarten AS SELECT * FROM ELBELOREKBelegarten
+GO
+-- The ERP lets the code update its KHK* document views (print status and process): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKBelege_Update INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+CREATE TRIGGER KHKEKBelege_Update INSTEAD OF UPDATE ON KHKEKBelege
+BEGIN
+    UPDATE ELBELOREKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+-- 040: user privileges (Mandant.Security); a right without a row is granted.
+CREATE TABLE USysSecurityPrivileges (
+    UserName varchar(255) NOT NULL,
+    Mandant smallint NOT NULL,
+    Permission varchar(255) NOT NULL,
+    [Option] varchar(255) NOT NULL DEFAULT '',
+    Recht char(1) NOT NULL,
+    Erlaubt smallint NULL,
+    PRIMARY KEY (UserName, Mandant, Permission, [Option], Recht)
+)
+GO
+-- 040: the user's stored preferences (Benutzer.GetPreference/SetPreference).
+CREATE TABLE USysUserPreferences (
+    UserName varchar(255) NOT NULL,
+    Application varchar(255) NOT NULL,
+    Section varchar(255) NOT NULL,
+    Form varchar(255) NOT NULL,
+    Name varchar(255) NOT NULL,
+    Wert varchar(max) NULL,
+    PRIMARY KEY (UserName, Application, Section, Form, Name)
+)
 GO

@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... [--then <Method> [arg|$result]...] | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -82,11 +82,7 @@ namespace RenlarexHost
                         case "garritix": rc = FireGarritix(man, cmdArgs); break;
                         case "macro": rc = RunMacro(man, assemblies, cmdArgs); break;
                         case "call": rc = RunCall(man, assemblies, cmdArgs); break;
-                        case "invoke":
-                            // several calls: invoke A args --then B args; "$result" passes the previous call's result
-                            foreach (var call in Segments(cmdArgs, "--then"))
-                                if ((rc = Invoke(man, call)) != 0) break;
-                            break;
+                        case "invoke": rc = Invoke(man, cmdArgs); break;
                         case "sql": rc = Sql(man, string.Join(" ", cmdArgs)); break;
                         default: Console.Error.WriteLine("unknown command " + rest[0]); return 2;
                     }
@@ -101,21 +97,6 @@ namespace RenlarexHost
                 return 1;
             }
         }
-
-        private static IEnumerable<List<string>> Segments(List<string> args, string separator)
-        {
-            var cur = new List<string>();
-            foreach (var a in args)
-            {
-                if (a == separator) { yield return cur; cur = new List<string>(); }
-                else cur.Add(a);
-            }
-            yield return cur;
-        }
-
-        /// <summary>The open company and the result of the previous invoke (argument "$result").</summary>
-        private static Mandant _man;
-        private static object _last;
 
         private static Dictionary<string, string> Pairs(IEnumerable<string> args) =>
             args.Where(a => a.Contains("=")).ToDictionary(a => a.Substring(0, a.IndexOf('=')), a => a.Substring(a.IndexOf('=') + 1), StringComparer.OrdinalIgnoreCase);
@@ -195,11 +176,16 @@ namespace RenlarexHost
             return 0;
         }
 
-        /// <summary>Calls a public static method: Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
+        /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
         /// open company's; the others take the command-line arguments in order.</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
-            _man = man;
+            invokeMandant = man;
+            return (int)InvokeCore(man, args, false);
+        }
+
+        private static object InvokeCore(Mandant man, List<string> args, bool nested)
+        {
             int dot = args[0].LastIndexOf('.');
             var typeName = args[0].Substring(0, dot);
             var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
@@ -209,10 +195,11 @@ namespace RenlarexHost
             var prop = type.GetProperty(args[0].Substring(dot + 1), BindingFlags.Public | BindingFlags.Static);
             if (prop != null && values.Count == 0)
             {
+                if (nested) return prop.GetValue(null);
                 Console.WriteLine(args[0] + " = " + Show(prop.GetValue(null)));
                 return 0;
             }
-            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static).Where(m => m.Name == args[0].Substring(dot + 1)))
+            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static | BindingFlags.Instance).Where(m => m.Name == args[0].Substring(dot + 1)).OrderBy(m => m.IsStatic ? 0 : 1))
             {
                 var ps = m.GetParameters();
                 bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
@@ -220,16 +207,37 @@ namespace RenlarexHost
                 int required = own.Count(p => !p.IsOptional);
                 if (values.Count < required || (values.Count > own.Count && !hasParams)) continue;
                 int next = 0;
-                var call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                object[] call;
+                try
+                {
+                    call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
                                           : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
-                var result = m.Invoke(null, call);
-                _last = result;
+                }
+                catch (Exception e) when (e is FormatException || e is ArgumentException || e is InvalidCastException || e is OverflowException)
+                {
+                    continue; // the arguments do not fit this overload: try the next one
+                }
+                // an instance method runs on a new object made with the type's parameterless constructor
+                var result = m.Invoke(m.IsStatic ? null : Activator.CreateInstance(type), call);
+                if (nested) return result;
                 Console.WriteLine(args[0] + " = " + Show(result));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
             throw new ArgumentException("no static method " + args[0] + " taking " + values.Count + " argument(s)");
+        }
+
+        private static Mandant invokeMandant;
+
+        // An argument "=Namespace.Type.Method(a,b)" is the result of that static call (host parameters filled as above).
+        private static object InvokeNested(string call)
+        {
+            int open = call.IndexOf('(');
+            var inner = call.Substring(open + 1, call.Length - open - 2);
+            var parts = new List<string> { call.Substring(0, open) };
+            if (inner.Length > 0) parts.AddRange(inner.Split(','));
+            return InvokeCore(invokeMandant, parts, true);
         }
 
         private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
@@ -248,18 +256,35 @@ namespace RenlarexHost
 
         private static object Convert(string s, Type t)
         {
-            if (s == "$result") return _last;
+            if (t == typeof(string)) return s;
+            if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
             if (t == typeof(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg))
             {
                 // a document of the company: VK:<BelID> or EK:<BelID>
-                var b = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(_man, s.StartsWith("EK", StringComparison.OrdinalIgnoreCase) ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
+                var b = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(invokeMandant, s.StartsWith("EK", StringComparison.OrdinalIgnoreCase) ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
                 if (!b.Load(int.Parse(s.Substring(s.IndexOf(':') + 1), CultureInfo.InvariantCulture))) throw new ArgumentException("document " + s + " not found");
                 return b;
             }
-            if (t == typeof(string)) return s;
+            var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0] : null;
+            if (element != null)
+            {
+                // a list: a,b,c (array, List<T>, HashSet<T>)
+                var items = s.Length == 0 ? new string[0] : s.Split(',');
+                var list = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(element));
+                foreach (var item in items) list.Add(Convert(item, element));
+                if (t.IsArray) { var a = Array.CreateInstance(element, list.Count); list.CopyTo(a, 0); return a; }
+                return t.IsAssignableFrom(list.GetType()) ? list : Activator.CreateInstance(t, list);
+            }
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
             if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
+            if (t == typeof(NamedParameters) && s.StartsWith("{") && s.EndsWith("}"))
+            {
+                // named parameters: {Name=value;Name=value}
+                var prms = new NamedParameters();
+                prms.AddRange(Pairs(s.Substring(1, s.Length - 2).Split(';')).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+                return prms;
+            }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
                 // an object: {Property=value;Property=value}

@@ -8,7 +8,7 @@ using belnetor.Sage100.Integration.Telrirel.Properties;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
-using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Integration.Telrirel.Dispostapel
 {

@@ -25,10 +25,12 @@ namespace belnetor.Shared.FromSage
         Verpackungseinheit = Verpackungsmenge,
         Verpackungsmengeneinheit = Verpackungsmenge,
         Verpackungsmengenart = Verpackungsmenge,
+        Verpackungseinheitmengeneinheit = Verpackungsmenge,
         Lagermenge = 3,
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
         Lagermengeneinheit = Lagermenge,
+        Bestandseinheit = Lagermenge,
         Einkaufsmenge = 4,
         AK_mengeneinheit = Einkaufsmenge
     }

@@ -5,6 +5,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using Renlarex.Core.MultiUser;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
@@ -128,6 +129,8 @@ namespace Renlarex.OfficeLine.Engine
 
         /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>
         public bool ExecuteGARRITIX2(GarritixDefinitionManager.GarritixListId listId, IGarritixContext context) => GarritixDefinitionManager.Fire(context);
+        private MandantSecurity _security;
+        public MandantSecurity Security => _security ?? (_security = new MandantSecurity(MainDevice));
     }
 
     public class Benutzer
@@ -144,6 +147,78 @@ namespace Renlarex.OfficeLine.Engine
         public string Name { get; }
         public object GetPreference(string key, object defaultValue = null) => _preferences.TryGetValue(key, out var v) ? v : defaultValue;
         public void SetPreference(string key, object value) => _preferences[key] = value;
+
+        /// <summary>A stored preference of the user (USysUserPreferences: application, section, form, name); defaultValue when none.</summary>
+        public string GetPreference(string application, string section, string form, string name, string defaultValue)
+        {
+            var v = Mandant.MainDevice.Lookup.GetValue("Wert", "USysUserPreferences", PreferenceWhere(application, section, form, name));
+            return v == null || v is DBNull ? defaultValue : Convert.ToString(v, CultureInfo.InvariantCulture);
+        }
+
+        public void SetPreference(string application, string section, string form, string name, string value)
+        {
+            var conn = Mandant.MainDevice.GenericConnection;
+            conn.ExecuteNonQuery("DELETE FROM USysUserPreferences WHERE " + PreferenceWhere(application, section, form, name));
+            conn.ExecuteNonQuery("INSERT INTO USysUserPreferences (UserName, Application, Section, Form, Name, Wert) VALUES ("
+                                 + string.Join(", ", new[] { Name, application, section, form ?? string.Empty, name, value }.Select(Sql)) + ")");
+        }
+
+        private static string Sql(string s) => s == null ? "NULL" : "'" + s.Replace("'", "''") + "'";
+
+        private string PreferenceWhere(string application, string section, string form, string name) =>
+            "UserName = " + Sql(Name) + " AND Application = " + Sql(application) + " AND Section = " + Sql(section) + " AND Form = " + Sql(form ?? string.Empty) + " AND Name = " + Sql(name);
+    }
+
+    /// <summary>Progress and status messages of a running job: the stand-in writes them to the console.</summary>
+    public class Message
+    {
+        public static readonly List<string> Log = new List<string>();
+        public int MeterValue { get; private set; }
+        public string MeterText { get; private set; }
+        public string Status { get; private set; }
+
+        private static void Write(string line)
+        {
+            lock (Log) Log.Add(line);
+            Console.WriteLine(line);
+        }
+
+        public void DoMeterInit(string text) => DoMeterInit(text, 0);
+        public void DoMeterInit(string text, int max)
+        {
+            MeterText = text;
+            MeterValue = 0;
+            Write("[meter] " + text);
+        }
+        public void DoMeterUpdate() => DoMeterUpdate(null);
+        public void DoMeterUpdate(string text)
+        {
+            MeterValue++;
+            Write("[meter " + MeterValue + "] " + (text ?? MeterText));
+        }
+        public void DoMeterRemove()
+        {
+            Write("[meter done] " + MeterText);
+            MeterText = null;
+        }
+        public void DoStatusSet(string text)
+        {
+            Status = text;
+            Write("[status] " + text);
+        }
+        public void DoStatusReset() => Status = null;
+
+        /// <summary>Questions of an engine object go to the MessageBox handlers; unanswered, a question gets the given
+        /// default answer. Every question is written to the console.</summary>
+        public event EventHandler<Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs> MessageBox;
+
+        public short DoMessageBox(int messageNumber, string text, short defaultResult)
+        {
+            var e = new Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs(messageNumber, text) { Result = defaultResult };
+            MessageBox?.Invoke(this, e);
+            Write("[message " + messageNumber + "] " + text + " -> " + e.Result);
+            return e.Result;
+        }
     }
 
     public class GarritixContextEngine : IGarritixContext

@@ -78,13 +78,14 @@ namespace Renlarex.OfficeLine.Data
         public void Close() => State = GenericRecordsetState.Closed;
         public void Dispose() => Close();
 
+        public object GetValue(string name) => this[name];
         public string GetString(string name) => ConversionHelper.ToString(this[name]);
         public short GetInt16(string name) => ConversionHelper.ToInt16(this[name]);
         public int GetInt32(string name) => ConversionHelper.ToInt32(this[name]);
         public decimal GetDecimal(string name) => ConversionHelper.ToDecimal(this[name]);
         public bool GetDBBoolean(string name) => ConversionHelper.ToBoolean(this[name]);
-        public object GetValue(string name) => this[name];
         public bool HasRows => _rows.Count > 0;
+        public bool Contains(string name) => _ordinals.ContainsKey(name);
 
         // IGenericReader
         public bool Read()
@@ -93,7 +94,6 @@ namespace Renlarex.OfficeLine.Data
             _readStarted = true;
             return !EOF;
         }
-        public bool Contains(string name) => _ordinals.ContainsKey(name);
         public int GetOrdinal(string name)
         {
             if (_ordinals.TryGetValue(name, out var i)) return i;

@@ -7,5 +7,7 @@ namespace Renlarex.OfficeLine.Data.Entities
 {
     public class UserDefinedFieldValueCollection : List<UserDefinedField>
     {
+        /// <summary>The field of that name (case-insensitive), or null.</summary>
+        public UserDefinedField this[string name] => Find(f => string.Equals(f.Name, name, System.StringComparison.OrdinalIgnoreCase));
     }
 }

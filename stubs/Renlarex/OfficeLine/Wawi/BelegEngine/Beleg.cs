@@ -17,6 +17,8 @@ using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
+    public enum BelegSpeicherstatus { Neu = 0, Gespeichert = 1, Geparkt = 2 }
+
     public enum Belegherkunft { Erfassung = 0, Transformation = 1, Import = 2 }
 
     public enum Angebotsstatus { Unbearbeitet = 0, Angenommen = 1, Abgelehnt = 2 }
@@ -86,6 +88,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int Handle { get; set; }
         public int Belegnummer { get; set; }
         public string Kennzeichen => Belegart?.Kennzeichen;
+        /// <summary>Saved: the document was loaded from or written to the database.</summary>
+        public BelegSpeicherstatus Speichermode { get; set; }
         public string Bezeichnung => Belegart?.Bezeichnung;
         public BelegProjekt Projekt => new BelegProjekt { Projektnummer = VKProjektnummer };
         public string BelegnummerFormatiert => Belegnummer.ToString(CultureInfo.InvariantCulture);
@@ -192,6 +196,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                     return false;
                 }
                 Handle = handle;
+                Speichermode = BelegSpeicherstatus.Gespeichert;
                 Belegnummer = Get<int>(r, "Belegnummer");
                 Belegdatum = Get(r, "Belegdatum", DateTime.Today);
                 Belegjahr = Get<short>(r, "Belegjahr");
@@ -297,6 +302,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         "ref", p.HandleReferenz, "lt", p.Liefertermin == DateTime.MinValue ? (object)null : p.Liefertermin).ExecuteNonQuery();
                 }
                 dev.GenericConnection.CommitTransaction();
+                Speichermode = BelegSpeicherstatus.Gespeichert;
                 return true;
             }
             catch (Exception ex)

@@ -6,6 +6,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
@@ -58,6 +59,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal MengeBasis { get; set; }
         public decimal Einzelpreis { get; set; }
         public decimal Gesamtpreis { get; set; }
+        /// <summary>Net total in the company's own currency.</summary>
+        public decimal GesamtpreisInternEW => Gesamtpreis;
         public DateTime Liefertermin { get; set; }
         public int Lieferwoche { get; set; }
         public bool IstErledigt { get; set; }

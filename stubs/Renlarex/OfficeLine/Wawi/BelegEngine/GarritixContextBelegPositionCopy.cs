@@ -2,7 +2,7 @@
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
-using Renlarex.Shared.RealTimeData.Common;
+using Renlarex.Core.Data;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {

@@ -7,6 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public string Charge { get; set; } = string.Empty;
         public decimal Menge { get; set; }
         public int BestandsHandle { get; set; }
+        public System.DateTime? Verfallsdatum { get; set; }
+        public string Langtext { get; set; }
 
         public ChargenEintrag Clone() => (ChargenEintrag)MemberwiseClone();
     }

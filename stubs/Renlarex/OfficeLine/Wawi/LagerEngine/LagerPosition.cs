@@ -8,7 +8,6 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public string Kurzbezeichnung { get; set; } = string.Empty;
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
-        public decimal Bestand { get; set; }
         public string Text { get; set; } = string.Empty;
         public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
         public SeriennummernEintragCollection SeriennummernEintraege { get; set; } = new SeriennummernEintragCollection();

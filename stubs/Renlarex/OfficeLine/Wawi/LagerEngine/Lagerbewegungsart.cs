@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.Lagerbewegungsart: a stock movement type of
-// the company (ELBELORLagerbewegungsarten); Wirkung -1 is an issue, 1 a receipt, 0 a transfer between bins.
+// the company (ELBELORLagerbewegungsarten); Bestandswirkung -1 is an issue, 1 a receipt, 0 a transfer between bins.
 using System;
 using Renlarex.OfficeLine.Engine;
 
@@ -23,7 +23,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             {
                 _bewegungsart = value;
                 var where = "Mandant = " + _man.Id + " AND Bewegungsart = '" + (value ?? string.Empty).Replace("'", "''") + "'";
-                Wirkung = _man.MainDevice.Lookup.GetInt16("Wirkung", "ELBELORLagerbewegungsarten", where);
+                Wirkung = _man.MainDevice.Lookup.GetInt16("Bestandswirkung", "ELBELORLagerbewegungsarten", where);
                 Bezeichnung = _man.MainDevice.Lookup.GetString("Bezeichnung", "ELBELORLagerbewegungsarten", where);
                 Existiert = _man.MainDevice.Lookup.RowExists("Bewegungsart", "ELBELORLagerbewegungsarten", where);
             }

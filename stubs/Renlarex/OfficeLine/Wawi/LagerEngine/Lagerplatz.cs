@@ -18,6 +18,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public DateTime ApplikationsDatum { get; }
         public int PlatzHandle { get; set; }
 
+        public string Kurzbezeichnung => _man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
+
         public string Lagerkennung => _man.MainDevice.Lookup.GetString("Lagerkennung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
     }
 }

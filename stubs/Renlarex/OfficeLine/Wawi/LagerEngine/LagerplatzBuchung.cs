@@ -11,7 +11,7 @@ using Renlarex.OfficeLine.Shared;
 
 namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
-    public class LagerplatzBuchung
+    public class LagerplatzBuchung : Data<LagerplatzBuchung>
     {
         private readonly Mandant _man;
 
@@ -37,6 +37,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public decimal MengeLager { get; set; }
         public decimal Einstandspreis { get; set; }
         public decimal Einzelpreis { get; set; }
+        public decimal MittlererEKPreis { get; set; }
         public bool SerienNummernPflichtigkeit { get; set; }
         public SeriennummernEintragCollection SerienNummernCollection { get; set; } = new SeriennummernEintragCollection();
         public bool ChargenPflichtigkeit { get; set; }
@@ -44,7 +45,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
-        public Renlarex.OfficeLine.Wawi.Basic.Message Message { get; set; }
+        public Message Message { get; set; }
 
         /// <summary>
         /// Books the movement. False with Errors filled when the article or a needed bin is unknown, or an issue
@@ -87,16 +88,17 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 if (zugang) Book(ziel.PlatzHandle, 1);
                 lagerJob?.EnsureSaved();
                 BuchungsHandle = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
-                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, JobID, Bewegungsart, Artikelnummer, AuspraegungID, PlatzIDHerkunft, PlatzIDZiel, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
-                    + "VALUES (@Mandant, @BuchungsID, @JobID, @Bewegungsart, @Artikelnummer, @AuspraegungID, @PlatzIDHerkunft, @PlatzIDZiel, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
+                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
+                    + "VALUES (@Mandant, @BuchungsID, @Job, @Bewegungsart, @Bestandswirkung, @Artikelnummer, @AuspraegungID, @HerkunftsLPKennung, @ZielLPKennung, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
                 cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
                 cmd.AppendInParameter("BuchungsID", typeof(int), BuchungsHandle);
-                cmd.AppendInParameter("JobID", typeof(int), lagerJob?.JobHandle ?? 0);
+                cmd.AppendInParameter("Job", typeof(int), lagerJob?.JobHandle ?? 0);
+                cmd.AppendInParameter("Bestandswirkung", typeof(short), art.Wirkung);
                 cmd.AppendInParameter("Bewegungsart", typeof(string), art.Bewegungsart);
                 cmd.AppendInParameter("Artikelnummer", typeof(string), Artikelnummer);
                 cmd.AppendInParameter("AuspraegungID", typeof(int), AuspraegungsHandle);
-                cmd.AppendInParameter("PlatzIDHerkunft", typeof(int), abgang ? herkunft.PlatzHandle : 0);
-                cmd.AppendInParameter("PlatzIDZiel", typeof(int), zugang ? ziel.PlatzHandle : 0);
+                cmd.AppendInParameter("HerkunftsLPKennung", typeof(int), abgang ? herkunft.PlatzHandle : 0);
+                cmd.AppendInParameter("ZielLPKennung", typeof(int), zugang ? ziel.PlatzHandle : 0);
                 cmd.AppendInParameter("MengeLager", typeof(decimal), MengeLager);
                 cmd.AppendInParameter("MengeBasis", typeof(decimal), MengeBasis);
                 cmd.AppendInParameter("Einstandspreis", typeof(decimal), Einstandspreis);
@@ -118,6 +120,40 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 return false;
             }
         }
+
+        /// <summary>Takes a saved booking back: its stock change is reversed and its row deleted.</summary>
+        public bool Delete()
+        {
+            Errors.Clear();
+            if (BuchungsHandle == 0)
+            {
+                Errors.AppendError(25020, "Die Lagerbuchung ist nicht gespeichert.");
+                return false;
+            }
+            var where = "Mandant = " + _man.Id + " AND BuchungsID = " + BuchungsHandle;
+            int herkunft = _man.MainDevice.Lookup.GetInt32("HerkunftsLPKennung", "ELBELORLagerplatzbuchungen", where);
+            int ziel = _man.MainDevice.Lookup.GetInt32("ZielLPKennung", "ELBELORLagerplatzbuchungen", where);
+            var conn = _man.MainDevice.GenericConnection;
+            conn.BeginTransaction();
+            try
+            {
+                if (ziel != 0) Book(ziel, -1);
+                if (herkunft != 0) Book(herkunft, 1);
+                conn.CreateSqlStringCommand("DELETE FROM ELBELORLagerplatzbuchungen WHERE " + where).ExecuteNonQuery();
+                conn.CommitTransaction();
+                BuchungsHandle = 0;
+                return true;
+            }
+            catch (Exception ex)
+            {
+                conn.RollbackTransaction();
+                Errors.AppendError(25020, ex.Message);
+                return false;
+            }
+        }
+
+        bool Data<LagerplatzBuchung>.Save(ref Lagerplatz herkunft, ref Lagerplatz ziel, LagerJob lagerJob, bool trotzWarnungSpeichern, bool mitDispo, bool mitTransaktion, bool mitGarritix, bool nurPruefen)
+            => Save(herkunft, ziel, lagerJob, trotzWarnungSpeichern, mitDispo, mitTransaktion, mitGarritix, nurPruefen);
 
         private static string Quote(string s) => "'" + (s ?? string.Empty).Replace("'", "''") + "'";
 

@@ -3,6 +3,7 @@
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.Shared.RealTimeData.Common;
 
 namespace Renlarex.OfficeLine.Wawi.ValidationEngine
 {
