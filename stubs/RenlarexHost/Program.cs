@@ -138,9 +138,12 @@ namespace RenlarexHost
         private static int FireGarritix(Mandant man, List<string> args)
         {
             var id = GarritixDefinitionManager.ParseListId(args[0]);
-            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man) : new GarritixContextEngine(man, id);
+            Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg = null;
+            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
+                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg) ?? new GarritixContextEngine(man, id);
             foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
             var ok = GarritixDefinitionManager.Fire(ctx);
+            DocumentContexts.After(id, ctx, ok, beleg);
             Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
             if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
             return ok ? 0 : 3;
@@ -255,6 +258,13 @@ namespace RenlarexHost
         {
             if (t == typeof(string)) return s;
             if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
+            if (t == typeof(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg))
+            {
+                // a document of the company: VK:<BelID> or EK:<BelID>
+                var b = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(invokeMandant, s.StartsWith("EK", StringComparison.OrdinalIgnoreCase) ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
+                if (!b.Load(int.Parse(s.Substring(s.IndexOf(':') + 1), CultureInfo.InvariantCulture))) throw new ArgumentException("document " + s + " not found");
+                return b;
+            }
             var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0] : null;
             if (element != null)
             {
@@ -292,6 +302,7 @@ namespace RenlarexHost
         private static string Show(object o)
         {
             if (o == null) return "null";
+            if (o is Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg) return DocumentContexts.Describe(beleg);
             if (o is string s) return "\"" + s + "\"";
             if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";

@@ -24,11 +24,14 @@ namespace belnetor.Shared.FromSage
         VpMenge = Verpackungsmenge,
         Verpackungseinheit = Verpackungsmenge,
         Verpackungsmengeneinheit = Verpackungsmenge,
+        Verpackungsmengenart = Verpackungsmenge,
         Verpackungseinheitmengeneinheit = Verpackungsmenge,
         Lagermenge = 3,
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
         Lagermengeneinheit = Lagermenge,
-        Bestandseinheit = Lagermenge
+        Bestandseinheit = Lagermenge,
+        Einkaufsmenge = 4,
+        AK_mengeneinheit = Einkaufsmenge
     }
 }
