@@ -13,7 +13,9 @@ namespace Renlarex.Core.MultiUser
         Shared = 2,
         Wait = 3,
         NoWait = 4,
-        UseIt = 5
+        UseIt = 5,
+        Write = Exclusive,
+        LockWait = Wait
     }
 
     public class Semaphore : IDisposable
@@ -49,7 +51,7 @@ namespace Renlarex.Core.MultiUser
         }
     }
 
-    public class MultiUserServiceMain
+    public class MultiUserServiceMain : ISemaphoreService
     {
         private static readonly object Lock = new object();
         private static readonly Dictionary<string, List<Semaphore>> Held = new Dictionary<string, List<Semaphore>>(StringComparer.OrdinalIgnoreCase);

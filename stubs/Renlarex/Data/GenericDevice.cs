@@ -123,6 +123,8 @@ namespace Renlarex.OfficeLine.Data
     {
         bool HasRows { get; }
         object GetValue(string name);
+        /// <summary>True when the result has a column of that name.</summary>
+        bool Contains(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -334,6 +336,7 @@ namespace Renlarex.OfficeLine.Data
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
         public object GetValue(string name) => _r[name];
+        public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();

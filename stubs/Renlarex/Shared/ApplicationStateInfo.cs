@@ -49,6 +49,8 @@ namespace Renlarex.OfficeLine.Shared
         public int NumberOfErrors => _items.Count(i => i.Severity == ApplicationStateSeverity.Error);
         public int NumberOfWarnings => _items.Count(i => i.Severity == ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem this[int index] => _items[index];
+        public IEnumerable<ApplicationStateInfoItem> Errors => _items.Where(i => i.Severity == ApplicationStateSeverity.Error).ToList();
+        public IEnumerable<ApplicationStateInfoItem> Warnings => _items.Where(i => i.Severity == ApplicationStateSeverity.Warning).ToList();
 
         public void Add(ApplicationStateInfoItem item)
         {
@@ -72,6 +74,8 @@ namespace Renlarex.OfficeLine.Shared
             target.Add(this);
             _items.Clear();
         }
+        public bool Remove(ApplicationStateInfoItem item) => _items.Remove(item);
+        public ApplicationStateInfoItem AppendWarning(int number, string description, params object[] args) => AppendWarning(number, string.Format(description, args));
 
         public void AddRange(IEnumerable<ApplicationStateInfoItem> items)
         {

@@ -1,23 +1,33 @@
-// Stand-in for the Renlarex host: a named lock over all connections of a company, waited for until free and
-// released on Dispose (Renlarex.Core.MultiUser.SerializationWaitHandle).
+// Stand-in for the Renlarex host type Renlarex.Core.MultiUser.SerializationWaitHandle: serialises a kind of work
+// (e.g. stock bookings) across connections: GetLockedHandle waits until it holds the named semaphore; Dispose
+// releases it.
 using System;
 using System.Threading;
 
 namespace Renlarex.Core.MultiUser
 {
-    public class SerializationWaitHandle : IDisposable
+    public sealed class SerializationWaitHandle : IDisposable
     {
-        private readonly Semaphore _semaphore;
+        private Semaphore _sema;
+        private SerializationWaitHandle(Semaphore sema) { _sema = sema; }
 
-        private SerializationWaitHandle(Semaphore semaphore) { _semaphore = semaphore; }
+        public string Name => _sema?.Name;
 
-        public static SerializationWaitHandle GetLockedHandle(MultiUserServiceMain service, string name)
+        public static SerializationWaitHandle GetLockedHandle(ISemaphoreService service, string name)
         {
-            Semaphore s;
-            while ((s = service.AquireSemaphore("SerializationWaitHandle", name, SemaphoreLockMode.Exclusive)).Failed) Thread.Sleep(100);
-            return new SerializationWaitHandle(s);
+            var sema = service.AquireSemaphore(name, "Serialization", SemaphoreLockMode.Exclusive);
+            while (sema.Failed)
+            {
+                Thread.Sleep(100);
+                sema = service.AquireSemaphore(name, "Serialization", SemaphoreLockMode.Exclusive);
+            }
+            return new SerializationWaitHandle(sema);
         }
 
-        public void Dispose() => _semaphore.Dispose();
+        public void Dispose()
+        {
+            _sema?.Dispose();
+            _sema = null;
+        }
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for the Renlarex host: emptiness checks of values (Renlarex.Core.Tools.Info).
+// Stand-in for the Renlarex host type Renlarex.Core.Tools.Info: emptiness checks.
 using System;
 using System.Collections;
 
@@ -6,11 +6,12 @@ namespace Renlarex.Core.Tools
 {
     public static class Info
     {
-        /// <summary>Nothing, DBNull, an empty string, an unset date (DateTime.MinValue) or an empty collection.</summary>
+        /// <summary>True for Nothing, DBNull, an empty or blank string, an unset date (DateTime.MinValue) or an empty
+        /// collection.</summary>
         public static bool IsNullOrEmpty(object value)
         {
             if (value == null || value is DBNull) return true;
-            if (value is string s) return s.Length == 0;
+            if (value is string s) return s.Trim().Length == 0;
             if (value is DateTime d) return d == DateTime.MinValue;
             if (value is ICollection c) return c.Count == 0;
             return false;

@@ -146,6 +146,7 @@ namespace Renlarex.OfficeLine.Data
         public DateTime? GetNullableDateTime(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (DateTime?)null : ConversionHelper.ToDateTime(v); }
         public decimal? GetNullableDecimal(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (decimal?)null : ConversionHelper.ToDecimal(v); }
         public bool IsDBNull(string name) => ConversionHelper.IsNullValue(this[name]);
+        public bool Contains(string name) => _ordinals.ContainsKey(name);
 
         // IGenericReader
         public bool Read()
