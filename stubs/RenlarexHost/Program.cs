@@ -170,6 +170,9 @@ namespace RenlarexHost
             var obj = Activator.CreateInstance(type);
             var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
             Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
+            // the macro variables the call hands back
+            if (type.GetProperty("MacroTempVars", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(obj) is IDictionary<string, object> vars)
+                foreach (var kv in vars) Console.WriteLine("  " + kv.Key + " = " + kv.Value);
             return 0;
         }
 
