@@ -5,6 +5,7 @@ using System;
 using System.Globalization;
 using System.Linq;
 using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Data.Entities;
 
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
@@ -23,6 +24,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
 
         public TItem GetItem(params object[] keyValues)
         {
+            // a trailing bool is the host's read-uncommitted flag
+            if (keyValues.Length == _keys.Length + 1 && keyValues[keyValues.Length - 1] is bool)
+                keyValues = keyValues.Take(_keys.Length).ToArray();
             if (keyValues.Length != _keys.Length) throw new ArgumentException("GetItem of " + _table + " takes " + string.Join(", ", _keys) + ".");
             var cmd = _device.GenericConnection.NewCommand("SELECT * FROM " + _table + " WHERE " + string.Join(" AND ", _keys.Select(k => k + " = @" + k)));
             for (int i = 0; i < _keys.Length; i++)
@@ -35,6 +39,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             using (var r = cmd.ExecuteReader())
             {
                 if (!r.Read()) return null;
+                if (typeof(EntityItem).IsAssignableFrom(typeof(TItem))) return Read(r);
                 var item = new TItem();
                 foreach (var prop in typeof(TItem).GetProperties().Where(p => p.CanWrite))
                 {
@@ -49,6 +54,44 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
                 }
                 return item;
             }
+        }
+
+        /// <summary>The first row matching the clause (column = value, ANDed), or null.</summary>
+        public TItem GetItem(QueryParameterList clause) => GetList(clause).FirstOrDefault();
+
+        /// <summary>The rows matching the clause, in key order.</summary>
+        public System.Collections.Generic.List<TItem> GetList(QueryParameterList clause)
+        {
+            var cmd = _device.GenericConnection.NewCommand("SELECT * FROM " + _table + " WHERE "
+                + (clause.Count == 0 ? "1 = 1" : string.Join(" AND ", clause.Select((c, i) => c.Key + " = @p" + i))) + " ORDER BY " + string.Join(", ", _keys));
+            for (int i = 0; i < clause.Count; i++) GenericDevice.AddParameter(cmd, "p" + i, clause[i].Value);
+            var list = new System.Collections.Generic.List<TItem>();
+            using (var r = cmd.ExecuteReader())
+                while (r.Read()) list.Add(Read(r));
+            return list;
+        }
+
+        /// <summary>A new item (not yet saved) with its key set to the values, in key order.</summary>
+        public TItem Create(params object[] keyValues)
+        {
+            var item = new TItem();
+            for (int i = 0; i < _keys.Length && i < keyValues.Length; i++)
+            {
+                var prop = typeof(TItem).GetProperty(_keys[i]);
+                var type = Nullable.GetUnderlyingType(prop.PropertyType) ?? prop.PropertyType;
+                prop.SetValue(item, Convert.ChangeType(keyValues[i], type, CultureInfo.InvariantCulture));
+            }
+            (item as EntityItem)?.Attach(_device, _table, _keys);
+            return item;
+        }
+
+        private TItem Read(System.Data.IDataRecord r)
+        {
+            var item = new TItem();
+            var entity = (EntityItem)(object)item;
+            entity.Load(r);
+            entity.Attach(_device, _table, _keys);
+            return item;
         }
 
         private static int Ordinal(System.Data.IDataRecord r, string name)
