@@ -138,10 +138,21 @@ namespace RenlarexHost
         private static int FireGarritix(Mandant man, List<string> args)
         {
             var id = GarritixDefinitionManager.ParseListId(args[0]);
-            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man) : new GarritixContextEngine(man, id);
+            var bag = new ParameterBag();
+            foreach (var kv in Pairs(args.Skip(1))) bag.StringValues[kv.Key] = kv.Value;
+            // a list id whose context the host builds from the bag (a context type with a static FromBag(Mandant, ParameterBag))
+            var ctx = typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
+                          .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))
+                          .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
+                      ?? (id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man) : new GarritixContextEngine(man, id));
             foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
             var ok = GarritixDefinitionManager.Fire(ctx);
             Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
+            // what the handlers left in the context's own objects
+            foreach (var p in ctx.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance | BindingFlags.DeclaredOnly))
+                if (p.GetValue(ctx) is object v && v.GetType().Namespace?.StartsWith("Renlarex", StringComparison.Ordinal) == true)
+                    Console.WriteLine("  " + p.Name + ": " + string.Join(", ", v.GetType().GetProperties().Where(q => q.GetIndexParameters().Length == 0 && (q.PropertyType.IsValueType || q.PropertyType == typeof(string)))
+                                                                                  .Select(q => q.Name + "=" + Show(q.GetValue(v)))));
             if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
             return ok ? 0 : 3;
         }

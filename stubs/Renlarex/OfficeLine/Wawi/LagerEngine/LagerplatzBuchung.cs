@@ -42,6 +42,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public SeriennummernEintragCollection SerienNummernCollection { get; set; } = new SeriennummernEintragCollection();
         public bool ChargenPflichtigkeit { get; set; }
         public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
+        /// <summary>The batch entries the stock booking data service sent with the booking.</summary>
+        public DataServiceLagerplatzbuchungTransfer DataServiceLagerplatzbuchungTransfer { get; set; } = new DataServiceLagerplatzbuchungTransfer();
         public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
