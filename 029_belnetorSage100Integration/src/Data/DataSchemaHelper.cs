@@ -13,7 +13,7 @@ namespace belnetor.Sage100.Integration.Data
             return Shared.Data.Data.DataSchemaHelper.ColumnExists(conn, trans, table, column);
         }
 
-        public static bool ObjectExists(IDbConnection conn, IDbTransaction trans, string table)
+        public static bool ObjectExists(this IDbConnection conn, IDbTransaction trans, string table)
         {
             return Shared.Data.Data.DataSchemaHelper.ObjectExists(conn, trans, table);
         }

@@ -72,12 +72,12 @@ namespace belnetor.Sage100.Integration.Logging
             Logger.Warning(String.Format(message.Replace("{", "").Replace("}", ""), args));
         }
 
-        public static void LogError(string message, params object[] args)
+        public static void LogError(this string message, params object[] args)
         {
             Logger.Error(String.Format(message.Replace("{", "").Replace("}", ""), args));
         }
 
-        public static void LogException(Exception ex)
+        public static void LogException(this Exception ex)
         {
             // Braces are stripped only from the exception message, not from the stack trace.
             Logger.Error(String.Format("{0},{1},{2}", ex.Message.Replace("{", "").Replace("}", ""), Environment.NewLine, ex.StackTrace));
