@@ -1414,6 +1414,8 @@ CREATE TABLE KHKIVBelegeKorrekturen (
     Beschreibung varchar(255) NULL,
     Datum datetime NULL,
     Benutzer varchar(128) NULL
+)
+GO
 -- 035 (print processes, print marks), 014, 040: ERP tables the print engine, the Excel export and the RealTimeData macros use.
 GO
 CREATE TABLE ELBELORDruckprozesse2 (

@@ -52,7 +52,6 @@ namespace Renlarex.OfficeLine.Data
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
         public GenericLookup Lookup => GenericConnection.Lookup;
-        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this);
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;
 

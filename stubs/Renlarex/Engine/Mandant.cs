@@ -120,12 +120,12 @@ namespace Renlarex.OfficeLine.Engine
         public ParameterBag ParameterBag { get; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
+        public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         /// <summary>The name of the company's database (the SQLite file's name without extension).</summary>
         public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile);
         public TranslationService TranslationService { get; } = new TranslationService();
         private MandantSecurity _security;
         public MandantSecurity Security => _security ?? (_security = new MandantSecurity(MainDevice));
-        public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
     }
 
     public class Benutzer

@@ -1,5 +1,7 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.Entities.Main.MainEntities (GenericDevice.Entities): the
 // entity access of the company database: its adapter (the device) and the entity repositories the project calls.
+using Renlarex.OfficeLine.Data;
+
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
     public class MainEntities
