@@ -54,6 +54,9 @@ namespace Renlarex.OfficeLine.Data
         public GenericLookup Lookup => GenericConnection.Lookup;
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;
+        private Renlarex.OfficeLine.Data.Entities.Main.MainEntities _entities;
+        /// <summary>The entity layer: typed rows of the company tables.</summary>
+        public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => _entities ?? (_entities = new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this));
 
         /// <summary>
         /// The host sends statements over a second connection while this is set. A SQLite file has a single
