@@ -26,3 +26,14 @@ DELETE FROM USysMetadataCache
 GO
 INSERT INTO USysMetadataCache (ResourceType, Name, Language, KeyValue, Title, PartnerId, PackageId) VALUES ('ReportParts', 'rptVKRechnung', 'zzz', 'rptVKRechnung.Sage.Wawi', 'Rechnung', 'Sage', 'Wawi')
 GO
+-- Stock reports after printing (DruckConfigLager): document 4711 has stock job 77 with one open booking; VRE withdraws stock.
+UPDATE ELBELORVKBelege SET LagerJobID = 77 WHERE Mandant = 1 AND BelID = 4711
+GO
+DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VRE'
+GO
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, LagerbuchungWirkung) VALUES ('VRE', -1)
+GO
+DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = 1 AND Job = 77
+GO
+INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Status, Intern) VALUES (1, 9001, 77, 0, 0)
+GO
