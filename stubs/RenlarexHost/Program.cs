@@ -140,13 +140,18 @@ namespace RenlarexHost
             var id = GarritixDefinitionManager.ParseListId(args[0]);
             var bag = new ParameterBag();
             foreach (var kv in Pairs(args.Skip(1))) bag.StringValues[kv.Key] = kv.Value;
-            // a list id whose context the host builds from the bag (a context type with a static FromBag(Mandant, ParameterBag))
-            var ctx = typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
-                          .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))
-                          .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
-                      ?? (id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man) : new GarritixContextEngine(man, id));
+            Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg = null;
+            // a document event gets its document context; another list id whose context the host builds from the bag
+            // (a context type with a static FromBag(Mandant, ParameterBag)) gets that one
+            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
+                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg)
+                        ?? typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
+                               .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))
+                               .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
+                        ?? new GarritixContextEngine(man, id);
             foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
             var ok = GarritixDefinitionManager.Fire(ctx);
+            DocumentContexts.After(id, ctx, ok, beleg);
             Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
             // what the handlers left in the context's own objects
             foreach (var p in ctx.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance | BindingFlags.DeclaredOnly))
@@ -269,6 +274,13 @@ namespace RenlarexHost
         {
             if (t == typeof(string)) return s;
             if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
+            if (t == typeof(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg))
+            {
+                // a document of the company: VK:<BelID> or EK:<BelID>
+                var b = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(invokeMandant, s.StartsWith("EK", StringComparison.OrdinalIgnoreCase) ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
+                if (!b.Load(int.Parse(s.Substring(s.IndexOf(':') + 1), CultureInfo.InvariantCulture))) throw new ArgumentException("document " + s + " not found");
+                return b;
+            }
             var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0] : null;
             if (element != null)
             {
@@ -306,6 +318,7 @@ namespace RenlarexHost
         private static string Show(object o)
         {
             if (o == null) return "null";
+            if (o is Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg) return DocumentContexts.Describe(beleg);
             if (o is string s) return "\"" + s + "\"";
             if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";

@@ -63,13 +63,16 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public System.Collections.Generic.List<TItem> GetList(QueryParameterList clause)
         {
             var cmd = _device.GenericConnection.NewCommand("SELECT * FROM " + _table + " WHERE "
-                + (clause.Count == 0 ? "1 = 1" : string.Join(" AND ", clause.Select((c, i) => c.Key + " = @p" + i))) + " ORDER BY " + string.Join(", ", _keys));
+                + (clause.Count == 0 ? "1 = 1" : string.Join(" AND ", clause.Select((c, i) => c.Key + " " + QueryParameterList.Operator(clause.Comparison(i)) + " @p" + i))) + " ORDER BY " + string.Join(", ", _keys));
             for (int i = 0; i < clause.Count; i++) GenericDevice.AddParameter(cmd, "p" + i, clause[i].Value);
             var list = new System.Collections.Generic.List<TItem>();
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) list.Add(Read(r));
             return list;
         }
+
+        /// <summary>A new empty item of this table (saved by its Save).</summary>
+        public TItem CreateItem() => Create();
 
         /// <summary>A new item (not yet saved) with its key set to the values, in key order.</summary>
         public TItem Create(params object[] keyValues)
