@@ -6,7 +6,7 @@ using System.Data;
 using System.Linq;
 using belnetor.RENROZO.Seriennummern;
 using belnetor.Shared.Data;
-using belnetor.Shared.ExtensionMethods;
+using DapperEntity = belnetor.Data.DapperEntity;
 using Dapper;
 
 #endregion Using Directives

@@ -1,6 +1,5 @@
 using System.Text;
 using belnetor.RENROZO.Chargen;
-using belnetor.RENROZO.Chargen.Seriennummern;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;

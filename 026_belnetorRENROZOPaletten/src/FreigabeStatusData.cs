@@ -5,10 +5,9 @@ using belnetor.RENROZO.Chargen;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
 using belnetor.Shared;
+using FreigabeFunctions = belnetor.RENROZO.Chargen.FreigabeFunctions;
 using belnetor.RENROZO.Seriennummern;
-using belnetor.RENROZO.Util;
 using Dapper;
-using belnetor.RENROZO.Chargen.Chargensperre;
 namespace belnetor.RENROZO.Paletten
 {
     public static class FreigabeStatusData

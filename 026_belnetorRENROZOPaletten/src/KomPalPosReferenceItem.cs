@@ -2,7 +2,6 @@ using System;
 using Dapper;
 using belnetor.Shared;
 using belnetor.Shared.Data;
-using belnetor.Shared.Exceptions;
 using System.Diagnostics.CodeAnalysis;
 
 namespace belnetor.RENROZO.Paletten

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using Dapper;
 using belnetor.Shared;
 using belnetor.Shared.Data;
-using belnetor.Shared.Sage.Data;
 
 namespace belnetor.RENROZO.Paletten
 {

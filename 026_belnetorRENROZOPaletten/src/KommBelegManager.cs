@@ -4,8 +4,6 @@ using System.Collections.Generic;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
-using belnetor.Shared.Replication;
-using belnetor.Shared.Sage.Data;
 using belnetor.Sage100.Integration;
 
 namespace belnetor.RENROZO.Paletten

@@ -59,5 +59,13 @@ namespace belnetor.Shared.Data
             using (var reader = conn.ExecuteReader(sql, param, trans, commandTimeout))
                 return reader.Read();
         }
+    
+        /// <summary>
+        /// Next number of a counter through a TAN procedure (152's GetTan, called as DapperIntegration.GetTan by 026).
+        /// </summary>
+        public static int GetTan(IDbConnection conn, short manId, string tanProcedureName, string key, int increment = 1, IDbTransaction transaction = null)
+        {
+            return belnetor.Extensions.Data.DapperIntegration.GetTan(conn, manId, tanProcedureName, key, increment, transaction);
+        }
     }
 }

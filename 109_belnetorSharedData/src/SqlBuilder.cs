@@ -117,8 +117,10 @@ namespace belnetor.Shared.Data
             return names.Length == 0 ? null : string.Join(", ", names);
         }
 
-        public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false)
+        public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false, string readOnlyProperties = null)
         {
+            // read-only columns (rowversion) are not written
+            ignoreProperties = IgnoreList(ignoreProperties, readOnlyProperties);
             if (cache)
             {
                 var cachedSql = _cache.Get(entity.GetType(), tableName + "_Insert");
@@ -176,8 +178,9 @@ namespace belnetor.Shared.Data
             }
         }
 
-        public static string GetSqlUpdateString(object entity, string tableName, string clause, string ignoreProperties = null, bool cache = false)
+        public static string GetSqlUpdateString(object entity, string tableName, string clause, string ignoreProperties = null, bool cache = false, string readOnlyProperties = null)
         {
+            ignoreProperties = IgnoreList(ignoreProperties, readOnlyProperties);
             if (cache)
             {
                 var cachedSql = _cache.Get(entity.GetType(), tableName + "_Update");
@@ -239,8 +242,11 @@ namespace belnetor.Shared.Data
 
             return sql;
         }
-        public static string GetSqlSelectString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false) where T : new()
+        public static string GetSqlSelectString<T>(IDbConnection conn, IDbTransaction trans, string tableName, string clause = null, string ignoreProperties = null, bool cache = false, string where = null, string orderBy = null) where T : new()
         {
+            // where: the condition under the name the pallet code (026) gives it; orderBy: the sort of the rows
+            if (where != null || orderBy != null)
+                return GetSqlSelectString<T>(conn, trans, tableName, clause ?? where, ignoreProperties, cache) + (orderBy == null ? "" : " ORDER BY " + orderBy);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Select");

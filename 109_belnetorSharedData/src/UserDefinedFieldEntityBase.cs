@@ -4,7 +4,7 @@ namespace belnetor.Shared.Data
     /// Entity that carries the user-defined fields of its class (USysClassFields.Class =
     /// UserDefinedFieldsClassName) besides its own properties.
     /// </summary>
-    public abstract class UserDefinedFieldEntityBase
+    public abstract class UserDefinedFieldEntityBase : belnetor.Data.DapperEntity
     {
         [SqlIgnoreProperty]
         public abstract string UserDefinedFieldsClassName { get; }

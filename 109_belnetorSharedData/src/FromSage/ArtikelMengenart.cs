@@ -29,6 +29,11 @@ namespace belnetor.Shared.FromSage
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
         Lagermengeneinheit = Lagermenge,
-        Bestandseinheit = Lagermenge
+        Bestandseinheit = Lagermenge,
+        // names of the pallet code (026)
+        Verkaufsmaßeinheit = Verkaufsmenge,
+        Vertriebspackungsmaßeinheit = Verpackungsmenge,
+        Lagermaßeinheit = Lagermenge,
+        Nichts = Undefined
     }
 }

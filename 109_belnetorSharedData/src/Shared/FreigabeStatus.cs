@@ -18,11 +18,14 @@ namespace belnetor.Shared
         kWarte_auf_Freigabe = Unbeprobt,
         Freigegeben = 3,
         Frei = Freigegeben,
+        FreigegebenFuerKommissionierung = Freigegeben,
         kFreigegeben = Freigegeben,
         Sonderfreigabe = 4,
         Sonderfreigegeben = Sonderfreigabe,
         kSonderfreigabe = Sonderfreigabe,
-        Warned = 5
+        Warned = 5,
+        // a pallet without batches and serial numbers (026): the release does not apply
+        Unimportant = 6
     }
 
     /// <summary>

@@ -1,0 +1,40 @@
+using belnetor.Shared;
+
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// Reference to one pallet position (Versandeinheit, Belegjahr, StID) with a quantity, its batches and serial numbers.
+    /// </summary>
+    public class PalPosReferenceItem
+    {
+        public short Mandant { get; set; }
+        public long Versandeinheit { get; set; }
+        public short Belegjahr { get; set; }
+        public int StID { get; set; }
+        public decimal MengeBasis { get; set; }
+        public PalettePosChargeItemCollection Chargen { get; set; } = new PalettePosChargeItemCollection();
+        public PalettePosSeriennummerItemCollection Seriennummern { get; set; } = new PalettePosSeriennummerItemCollection();
+
+        public string CollectionKey => $"{Versandeinheit}:{Belegjahr}:{StID}";
+        public string PaletteCollectionKey => PaletteItem.GetCollectionKey(Versandeinheit, Belegjahr);
+
+        public void SetMenge(MengePositionItem menge)
+        {
+            MengeBasis = menge.MengeBasis;
+            Chargen = new PalettePosChargeItemCollection();
+            Chargen.Merge(menge.Chargen);
+            Seriennummern = new PalettePosSeriennummerItemCollection();
+            Seriennummern.Merge(menge.Seriennummern);
+        }
+
+        public virtual MengePositionItem ToMengePosition()
+        {
+            return new MengePositionItem()
+            {
+                MengeBasis = MengeBasis,
+                Chargen = Chargen.ToChargePositionItemCollection(),
+                Seriennummern = Seriennummern.ToSeriennummerPositionItemCollection()
+            };
+        }
+    }
+}

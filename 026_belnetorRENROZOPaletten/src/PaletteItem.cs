@@ -1,0 +1,183 @@
+using System;
+using System.Linq;
+using belnetor.Shared;
+using belnetor.Shared.Data;
+
+namespace belnetor.RENROZO.Paletten
+{
+    /// <summary>
+    /// A pallet (shipping unit, row of abaPaletten) with its positions and load carriers.
+    /// </summary>
+    public class PaletteItem : UserDefinedFieldEntityBase
+    {
+        public override string UserDefinedFieldsClassName => "abaPalette";
+
+        public short Mandant { get; set; }
+        public long Versandeinheit { get; set; }
+        public short Belegjahr { get; set; }
+        public int PalID { get; set; }
+        public string VersandeinheitFormatiert { get; set; }
+        public string PalIDFormatiert { get; set; }
+        public long? VaterVersandeinheit { get; set; }
+        public short? VaterBelegjahr { get; set; }
+        public string VaterVersandeinheitFormatiert { get; set; }
+        public DateTime? Herstellungsdatum { get; set; }
+        public string HergestelltVon { get; set; }
+        public string HergestelltVonBenutzer { get; set; }
+        public string MaschinenNr { get; set; }
+        public int? ProdAuftragNr { get; set; }
+        public int? LfdNummerInFA { get; set; }
+        public int LfdNummerInAbfBeleg { get; set; }
+        public FreigabeStatus FreigabeStatus { get; set; }
+        public int? LagerplatzID { get; set; }
+        public bool IstInBestand { get; set; }
+        public bool IstScanVerarbeitet { get; set; }
+        public bool IstVerarbeitet2Fertigmeldung { get; set; }
+        public bool Aktiv { get; set; } = true;
+        public bool IstGeloescht { get; set; }
+        public decimal? Nettogewicht { get; set; }
+        public decimal? Bruttogewicht { get; set; }
+        public decimal? Taragewicht { get; set; }
+        public byte[] Timestamp { get; set; }
+
+        [SqlIgnoreProperty]
+        public EntityStatus EntityStatus { get; set; } = EntityStatus.Added;
+
+        [SqlIgnoreProperty]
+        public PalettePosItemCollection Positionen { get; internal set; } = new PalettePosItemCollection();
+
+        [SqlIgnoreProperty]
+        public LadungstraegerCollection LadungstraegerCol { get; set; } = new LadungstraegerCollection();
+
+        [SqlIgnoreProperty]
+        public string CollectionKey => GetCollectionKey(Versandeinheit, Belegjahr);
+
+        public static string GetCollectionKey(long versandeinheit, short belegjahr)
+        {
+            return $"{versandeinheit}:{belegjahr}";
+        }
+
+        /// <summary>
+        /// deep: with positions (batches, serial numbers, subpositions) and load carriers; else the head alone.
+        /// </summary>
+        public PaletteItem Clone(bool deep)
+        {
+            var clone = (PaletteItem)MemberwiseClone();
+            clone.UserDefinedFields = UserDefinedFields.Clone();
+            clone.Positionen = new PalettePosItemCollection();
+            clone.LadungstraegerCol = new LadungstraegerCollection();
+            if (deep)
+            {
+                clone.Positionen = Positionen.Clone(clone, true);
+                clone.LadungstraegerCol = LadungstraegerCol.Clone();
+            }
+            return clone;
+        }
+
+        private int NextStID()
+        {
+            var all = Positionen.ToFlatList();
+            return all.Count == 0 ? 1 : all.Max(p => p.StID) + 1;
+        }
+
+        /// <summary>
+        /// New position with the article data of the source position and no quantity.
+        /// </summary>
+        public PalettePosItem AddPosition(PalettePosItem sourcePalPos)
+        {
+            var pos = sourcePalPos.Clone(false);
+            pos.Mandant = Mandant;
+            pos.Versandeinheit = Versandeinheit;
+            pos.Belegjahr = Belegjahr;
+            pos.StID = NextStID();
+            pos.ReferenzStID = null;
+            pos.UrsprungsVersandeinheit = sourcePalPos.Versandeinheit;
+            pos.UrsprungsBelegJahr = sourcePalPos.Belegjahr;
+            pos.UrsprungsStID = sourcePalPos.StID;
+            pos.MengeBasis = 0;
+            pos.ParentPalette = this;
+            Positionen.Add(pos);
+            return pos;
+        }
+
+        /// <summary>
+        /// New position of the article variant; with referenzStID &gt; 0 as subposition of that position.
+        /// </summary>
+        public PalettePosItem AddPosition(ArtikelItem artikel, int auspraegungId, int referenzStID, UserDefinedFieldsCollection userDefinedFields)
+        {
+            var pos = new PalettePosItem()
+            {
+                Mandant = Mandant,
+                Versandeinheit = Versandeinheit,
+                Belegjahr = Belegjahr,
+                StID = NextStID(),
+                ParentPalette = this,
+                UserDefinedFields = userDefinedFields
+            };
+            pos.SetArtikel(artikel, artikel.Varianten.Find(v => v.AuspraegungID == auspraegungId));
+            if (referenzStID > 0)
+            {
+                pos.ReferenzStID = referenzStID;
+                Positionen.ToFlatList().Find(p => p.StID == referenzStID).SubPositionen.Add(pos);
+            }
+            else
+                Positionen.Add(pos);
+            return pos;
+        }
+
+        /// <summary>
+        /// Puts the load carrier on the pallet; one of the same carrier and type is replaced.
+        /// </summary>
+        public void SetLadungstraeger(LadungstraegerItem ladungstraeger)
+        {
+            var lt = ladungstraeger.Clone();
+            lt.Mandant = Mandant;
+            lt.Versandeinheit = Versandeinheit;
+            lt.BelegJahr = Belegjahr;
+            if (LadungstraegerCol.Contains(lt.CollectionKey))
+                LadungstraegerCol.Remove(lt.CollectionKey);
+            LadungstraegerCol.Add(lt);
+        }
+
+        /// <summary>
+        /// Recalculates the positions (with positionen), the number of load carriers (per pallet or per layer) and
+        /// the weights: net from the positions, tare from the load carriers, gross = positions' gross + tare.
+        /// </summary>
+        public void Calculate(bool positionen)
+        {
+            if (positionen)
+                foreach (var pos in Positionen)
+                    pos.Calculate();
+
+            var lagen = Positionen.Count == 0 ? 0 : Positionen.Max(p => p.AnzahlLagen ?? 0);
+            foreach (var lt in LadungstraegerCol)
+                lt.Anzahl = lt.Berechnungsart == LadungstraegerBerechnungsart.AnzahlProLage ? lt.AnzahlFaktor * lagen : lt.AnzahlFaktor;
+
+            Taragewicht = LadungstraegerCol.Sum(lt => (lt.Gewicht ?? 0) * lt.Anzahl);
+            Nettogewicht = Positionen.Sum(p => p.Nettogewicht ?? 0);
+            Bruttogewicht = Positionen.Sum(p => p.Bruttogewicht ?? 0) + Taragewicht;
+        }
+
+        /// <summary>
+        /// Hands the pallet's keys to its positions (new positions get the next StID) and load carriers.
+        /// </summary>
+        public void UpdateKeys()
+        {
+            foreach (var pos in Positionen.ToFlatList())
+            {
+                pos.Mandant = Mandant;
+                pos.Versandeinheit = Versandeinheit;
+                pos.Belegjahr = Belegjahr;
+                pos.ParentPalette = this;
+            }
+            foreach (var pos in Positionen)
+                pos.UpdateKeys();
+            foreach (var lt in LadungstraegerCol)
+            {
+                lt.Mandant = Mandant;
+                lt.Versandeinheit = Versandeinheit;
+                lt.BelegJahr = Belegjahr;
+            }
+        }
+    }
+}
