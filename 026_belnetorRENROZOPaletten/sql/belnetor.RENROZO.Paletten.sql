@@ -1,6 +1,6 @@
 -- Tables and procedures of belnetor.RENROZO.Paletten (026): pallet numbers (TAN), tracking of pallet events,
 -- picked pallet positions, load carriers per article. The pallet tables themselves (abaPaletten, abaPalettenPos,
--- abaPalettenPosChargen, abaPalettenPosSerienNr, abaPalettenLadungstraeger, abaLadungstraeger) are in 160/sql.
+-- abaPalettenPosChargen, abaPalettenPosSerienNr, abaPalettenLadungstraeger, abaLadungstraeger, abaArtikelLadungstraeger) are in 160/sql.
 GO
 -- Next pallet TAN for a key (dalnoViaTan); a new key starts at @Increment.
 CREATE PROCEDURE abaGetPalettenTan @Mandant smallint, @Key varchar(255), @Increment int, @Tan int OUTPUT
@@ -11,18 +11,6 @@ BEGIN
     UPDATE dalnoViaTan SET Tan = Tan + @Increment WHERE Mandant = @Mandant AND [Key] = @Key
     SELECT @Tan = Tan FROM dalnoViaTan WHERE Mandant = @Mandant AND [Key] = @Key
 END
-GO
--- Load carriers and layer separators of an article variant, with their count factor.
-CREATE TABLE abaArtikelLadungstraeger (
-    Mandant smallint NOT NULL,
-    Artikelnummer varchar(255) NOT NULL,
-    AuspraegungID int NOT NULL,
-    Ladungstraeger varchar(255) NOT NULL,
-    Typ smallint NOT NULL,
-    AnzahlFaktor int NULL,
-    Berechnungsart smallint NULL,
-    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, Ladungstraeger, Typ)
-)
 GO
 -- One pallet event (create, picking, ...) with its cause; the pallet as it was goes to the abaTracking* tables.
 CREATE TABLE abaTrackingEvent (
