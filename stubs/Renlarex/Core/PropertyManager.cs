@@ -23,6 +23,12 @@ namespace Renlarex.Core.Tools
             }
         }
 
+        public object GetValue(int id, bool allUsers) => GetValue(id);
+        public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
+
+        /// <summary>The company settings that hold for every user.</summary>
+        public MandantProperties PropertiesAllUsers => new MandantProperties(this);
+
         public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
         public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));
         public int GetIntValue(int id) => ConversionHelper.ToInt32(GetValue(id));

@@ -4,6 +4,9 @@ namespace Renlarex.Core.Tools
 {
     public static class ConversionExtensions
     {
+        public static int ToInt32(this object value) => ConversionHelper.ToInt32(value);
+        public static short ToInt16(this object value) => ConversionHelper.ToInt16(value);
+        public static bool ToBoolean(this object value) => ConversionHelper.ToBoolean(value);
         public static int ToInt32(this string value) => ConversionHelper.ToInt32(value);
         public static short ToInt16(this string value) => ConversionHelper.ToInt16(value);
         public static bool ToBoolean(this string value) => ConversionHelper.ToBoolean(value);

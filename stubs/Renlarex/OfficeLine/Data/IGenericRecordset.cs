@@ -84,6 +84,8 @@ namespace Renlarex.OfficeLine.Data
         public int GetInt32(string name) => ConversionHelper.ToInt32(this[name]);
         public decimal GetDecimal(string name) => ConversionHelper.ToDecimal(this[name]);
         public bool GetDBBoolean(string name) => ConversionHelper.ToBoolean(this[name]);
+        public bool HasRows => _rows.Count > 0;
+        public bool Contains(string name) => _ordinals.ContainsKey(name);
 
         // IGenericReader
         public bool Read()
