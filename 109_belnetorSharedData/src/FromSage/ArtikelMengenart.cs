@@ -32,6 +32,11 @@ namespace belnetor.Shared.FromSage
         Lagermengeneinheit = Lagermenge,
         Bestandseinheit = Lagermenge,
         Einkaufsmenge = 4,
-        AK_mengeneinheit = Einkaufsmenge
+        AK_mengeneinheit = Einkaufsmenge,
+        // names of the pallet code (026)
+        Verkaufsmaßeinheit = Verkaufsmenge,
+        Vertriebspackungsmaßeinheit = Verpackungsmenge,
+        Lagermaßeinheit = Lagermenge,
+        Nichts = Undefined
     }
 }
