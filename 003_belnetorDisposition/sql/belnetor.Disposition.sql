@@ -375,3 +375,27 @@ BEGIN
      ORDER BY a.Artikelnummer, v.AuspraegungID
 END
 GO
+-- The calendar of the planning: Monat = year * 1000 + month, Week = year * 100 + ISO week, Tagesnummer = day of the week
+CREATE TABLE abaDisDatum (
+    Datum datetime NOT NULL PRIMARY KEY,
+    Monat int NOT NULL,
+    Week int NOT NULL,
+    Tagesnummer int NOT NULL
+)
+GO
+-- The resource lists (bills of material resolved per level) of the planned articles
+CREATE TABLE abaDisRessListe (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungIDKopf int NOT NULL,
+    Matchcode varchar(255) NULL,
+    Ressourcenummer varchar(255) NOT NULL,
+    RessAuspraegungID int NOT NULL,
+    RessMatchcode varchar(255) NULL,
+    Menge decimal(19,6) NULL,
+    UmrechnungsFaktor decimal(19,6) NULL,
+    Lagermengeneinheit varchar(255) NULL,
+    ResslistenEbene int NULL
+)
+GO

@@ -1067,3 +1067,44 @@ CREATE TABLE ELBELORDispoArtikel (
     PRIMARY KEY (Mandant, BelPosID, Type)
 )
 GO
+CREATE TABLE ELBELORArtikelgruppen (
+    Mandant smallint NOT NULL,
+    Hauptartikelgruppe varchar(255) NOT NULL,
+    VaterArtikelgruppe varchar(255) NOT NULL,
+    Artikelgruppe varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelgruppe)
+)
+GO
+CREATE TABLE ELBELORArtikelplanung (
+    Mandant smallint NOT NULL,
+    PlanID int NOT NULL,
+    Plannummer varchar(255) NULL,
+    Planart smallint NULL,
+    PlanungStart datetime NULL,
+    PlanungEnde datetime NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, PlanID)
+)
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_Aktion smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
+GO
+CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO

@@ -174,7 +174,7 @@ namespace RenlarexHost
         }
 
         /// <summary>Calls a public static method: Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order.</summary>
+        /// open company's; the others take the command-line arguments in order ({Member=value;...} an object, [{...},{...}] a list).</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
             int dot = args[0].LastIndexOf('.');
@@ -228,14 +228,25 @@ namespace RenlarexHost
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
             if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
+            if (s.StartsWith("[") && s.EndsWith("]") && t.IsGenericType && typeof(IList).IsAssignableFrom(t))
+            {
+                // a list: [{Property=value;...},{...}]
+                var list = (IList)Activator.CreateInstance(t);
+                foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(s, @"\{[^{}]*\}"))
+                    list.Add(Convert(m.Value, t.GetGenericArguments()[0]));
+                return list;
+            }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
-                // an object: {Property=value;Property=value}
+                // an object: {Property=value;Property=value} (public properties or fields)
                 var obj = Activator.CreateInstance(t);
                 foreach (var kv in Pairs(s.Substring(1, s.Length - 2).Split(';')))
                 {
-                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(t.Name + " has no property " + kv.Key);
-                    pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    var fi = pi == null ? t.GetField(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) : null;
+                    if (pi == null && fi == null) throw new ArgumentException(t.Name + " has no property " + kv.Key);
+                    if (pi != null) pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    else fi.SetValue(obj, Convert(kv.Value, fi.FieldType));
                 }
                 return obj;
             }
@@ -250,7 +261,9 @@ namespace RenlarexHost
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
             if (o.GetType().IsClass && o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true)
                 return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
-                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))) + "}";
+                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))
+                                                                 .Concat(o.GetType().GetFields().Where(f => f.FieldType.IsValueType || typeof(IEnumerable).IsAssignableFrom(f.FieldType))
+                                                                 .Select(f => f.Name + "=" + Show(f.GetValue(o))))) + "}";
             return System.Convert.ToString(o, CultureInfo.InvariantCulture);
         }
 

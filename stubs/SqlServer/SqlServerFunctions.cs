@@ -29,6 +29,10 @@ namespace SqlServerStandIn
             c.CreateFunction("YEAR", (object a) => IsNull(a) ? null : (object)ToDate(a).Year, true);
             c.CreateFunction("MONTH", (object a) => IsNull(a) ? null : (object)ToDate(a).Month, true);
             c.CreateFunction("DAY", (object a) => IsNull(a) ? null : (object)ToDate(a).Day, true);
+            c.CreateFunction("TSQL_LEFT", (object a, long n) => IsNull(a) ? null : Convert.ToString(a, CultureInfo.InvariantCulture) is string t ? t.Substring(0, (int)Math.Min(Math.Max(n, 0), t.Length)) : null, true);
+            c.CreateFunction("TSQL_RIGHT", (object a, long n) => IsNull(a) ? null : Convert.ToString(a, CultureInfo.InvariantCulture) is string t ? t.Substring(t.Length - (int)Math.Min(Math.Max(n, 0), t.Length)) : null, true);
+            c.CreateFunction("TSQL_FORMAT", (object a, string format) => IsNull(a) ? null : a is string fs ? (TryDate(fs, out var fd) ? fd.ToString(format, CultureInfo.InvariantCulture) : fs)
+                                                                                    : Convert.ToDecimal(a, CultureInfo.InvariantCulture).ToString(format, CultureInfo.InvariantCulture), true);
         }
 
         /// <summary>A rowversion value: the counter as 8 bytes, most significant first.</summary>
@@ -127,6 +131,7 @@ namespace SqlServerStandIn
                 case 103: return "dd/MM/yyyy";
                 case 104: return "dd.MM.yyyy";
                 case 105: return "dd-MM-yyyy";
+                case 106: return "dd MMM yyyy";
                 case 108: return "HH:mm:ss";
                 case 112: return "yyyyMMdd";
                 case 23: return "yyyy-MM-dd";
@@ -173,7 +178,8 @@ namespace SqlServerStandIn
         {
             if (o is DateTime d) return d;
             if (o is string s) return DateTime.Parse(s, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces);
-            return DateTime.FromOADate(Convert.ToDouble(o, CultureInfo.InvariantCulture));
+            // a number is days since 1900-01-01, as SQL Server converts it (DATEDIFF(month, 0, d), DATEADD(month, n, 0))
+            return new DateTime(1900, 1, 1).AddDays(Convert.ToDouble(o, CultureInfo.InvariantCulture));
         }
 
         private static DateTime DateAdd(string part, long n, DateTime d)

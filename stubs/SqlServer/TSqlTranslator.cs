@@ -31,6 +31,7 @@ namespace SqlServerStandIn
         private static readonly Regex CastCall = new Regex(@"\bCAST\s*\(", Opt);
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
+        private static readonly Regex SysObjects = new Regex(@"\bsys\.objects\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
@@ -38,6 +39,10 @@ namespace SqlServerStandIn
         private static readonly Regex CharType = new Regex(@"\b(N?VARCHAR|N?CHAR|N?TEXT)\b(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt);
         private static readonly Regex Clustered = new Regex(@"\b(?:NON)?CLUSTERED\b", Opt);
         private static readonly Regex OnPrimary = new Regex(@"\b(?:ON|TEXTIMAGE_ON)\s+\[?PRIMARY\]?", Opt);
+        private static readonly Regex LeftRightCall = new Regex(@"\b(LEFT|RIGHT)\s*\(", Opt);
+        private static readonly Regex FormatCall = new Regex(@"\bFORMAT\s*\(", Opt);
+        private static readonly Regex DateDiffCall = new Regex(@"\bDATEDIFF\s*\(", Opt);
+        private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
 
         /// <summary>Translates one T-SQL batch (one or more statements) into SQLite SQL.</summary>
         public static string Translate(string sql)
@@ -58,8 +63,12 @@ namespace SqlServerStandIn
             code = Truncate.Replace(code, "DELETE FROM");
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
+            code = SysObjects.Replace(code, "(SELECT name, type FROM sqlite_master)");
+            code = LeftRightCall.Replace(code, m => "TSQL_" + m.Groups[1].Value.ToUpperInvariant() + "(");
+            code = FormatCall.Replace(code, "TSQL_FORMAT(");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
             code = Dbts.Replace(code, "(SELECT DBTS_BLOB(v) FROM __dbts)");
+            code = RewriteDateDiffDays(code);
             code = RewriteConvert(code);
             code = RewriteCast(code);
             code = MoveTop(code);
@@ -213,6 +222,26 @@ namespace SqlServerStandIn
                 else if (depth == 0 && (i == 0 || !IsIdentChar(code[i - 1])) && IsWord(code, i, word)) return i;
             }
             return -1;
+        }
+
+        /// <summary>DATEDIFF(part, date - n, …): a date column plus or minus days (SQLite would subtract from the year) -> DATEADD('day', ±n, column).</summary>
+        private static string RewriteDateDiffDays(string code)
+        {
+            int from = 0;
+            while (true)
+            {
+                var m = DateDiffCall.Match(code, from);
+                if (!m.Success) return code;
+                var args = SplitArgs(code, m.Index + m.Length, out int end);
+                from = m.Index + m.Length;
+                if (args.Count != 3) continue;
+                for (int i = 1; i < 3; i++)
+                {
+                    var d = ColumnPlusDays.Match(args[i]);
+                    if (d.Success) args[i] = " DATEADD('day', " + (d.Groups[2].Value == "-" ? "-" : "") + d.Groups[3].Value + ", " + d.Groups[1].Value + ")";
+                }
+                code = code.Substring(0, m.Index + m.Length) + string.Join(",", args) + code.Substring(end);
+            }
         }
 
         /// <summary>CONVERT(type, expr[, style]) -> TSQL_CONVERT('type', expr, style).</summary>
