@@ -228,10 +228,10 @@ namespace RenlarexHost
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
             if (t == typeof(DateTime)) return DateTime.Parse(s, CultureInfo.InvariantCulture);
-            if (s.StartsWith("[") && s.EndsWith("]") && t.IsGenericType && typeof(IList).IsAssignableFrom(t))
+            if (s.StartsWith("[") && s.EndsWith("]") && t.IsGenericType && t.IsAssignableFrom(typeof(List<>).MakeGenericType(t.GetGenericArguments()[0])))
             {
                 // a list: [{Property=value;...},{...}]
-                var list = (IList)Activator.CreateInstance(t);
+                var list = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(t.GetGenericArguments()[0]));
                 foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(s, @"\{[^{}]*\}"))
                     list.Add(Convert(m.Value, t.GetGenericArguments()[0]));
                 return list;
