@@ -399,3 +399,132 @@ CREATE TABLE abaDisRessListe (
     ResslistenEbene int NULL
 )
 GO
+-- The order templates of a run (AutoDispoData.GetAuftraegeTemplates), one procedure per origin (HerkunftTyp 1 purchase,
+-- 2 production, 3 sales bill of material): one head per article and location, for production articles with the
+-- components of their bill of material as sub-items (heads first). Sollendetermin is the earliest end (today plus the
+-- complete replenishment time), UnterdeckungRWDatum the stock left at that date (stock + receipts - plan). The rows are
+-- put together in the work table tabaDisAutoDispoTemplate, which gives them their types.
+CREATE TABLE tabaDisAutoDispoTemplate (
+    Mandant smallint NOT NULL,
+    HerkunftTyp smallint NOT NULL,
+    Nr int NOT NULL,
+    Pos int NOT NULL,
+    HauptId uniqueidentifier NOT NULL,
+    InternalId uniqueidentifier NOT NULL,
+    InternalParentId uniqueidentifier NULL,
+    Standort varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Matchcode varchar(255) NULL,
+    Sollmenge decimal(19,6) NULL,
+    SchwundSatz decimal(19,6) NULL,
+    Menge decimal(19,6) NULL,
+    UmrechnungsFaktor decimal(19,6) NULL,
+    Sollendetermin datetime NULL,
+    DisponierenHorizont datetime NULL,
+    Wiederbeschaffungszeit smallint NULL,
+    Beschaffungszyklus smallint NULL,
+    Planungszyklus smallint NULL,
+    Prioritaet int NULL,
+    FaEbene int NULL,
+    Lagerfuehrung smallint NULL,
+    Produktgruppe varchar(255) NULL,
+    WiederVerfuegbarDatum datetime NULL,
+    UnterdeckungRWDatum decimal(19,6) NULL
+)
+GO
+CREATE VIEW abavwDisAutoDispoKopf AS
+SELECT a.Mandant, s.Standort, a.Artikelnummer, a.AuspraegungID, a.Matchcode, a.Schwund AS SchwundSatz, a.UmrechnungsFaktorLME AS UmrechnungsFaktor,
+       ISNULL(a.WiederbeschaffungszeitKomplett, 0) AS WiederbeschaffungszeitKomplett, a.WiederbeschaffungszeitIntern AS Wiederbeschaffungszeit,
+       a.Beschaffungszyklus, a.Planungszyklus, s.Prioritaet, a.Lagerfuehrung, a.Produktgruppe, s.WiederVerfuegbarDatum,
+       a.IstFertigungsartikel, a.IstBestellartikel, a.Stuecklistentyp,
+       ISNULL(lb.BestandBasis, 0) - ISNULL(lb.MengeGesperrtBasis, 0)
+         + ISNULL((SELECT SUM(b.MengeBasis) FROM abavwDisBewegungenGemeinsam b WHERE b.Mandant = s.Mandant AND b.Artikelnummer = s.Artikelnummer
+                     AND b.AuspraegungID = s.AuspraegungID AND b.Standort = s.Standort
+                     AND b.Bewegungsdatum <= DATEADD(day, ISNULL(a.WiederbeschaffungszeitKomplett, 0), CAST(GETDATE() AS date))), 0)
+         - ISNULL((SELECT SUM(p.MengeBasis) FROM abaDisPlan p WHERE p.Mandant = s.Mandant AND p.Artikelnummer = s.Artikelnummer
+                     AND p.AuspraegungId = s.AuspraegungID AND p.Standort = s.Standort
+                     AND p.Termin < DATEADD(day, ISNULL(a.WiederbeschaffungszeitKomplett, 0), CAST(GETDATE() AS date))), 0) AS BestandRW
+FROM abaDisArtikel a
+INNER JOIN abaDisArtikelStatistik s ON s.Mandant = a.Mandant AND s.Artikelnummer = a.Artikelnummer AND s.AuspraegungID = a.AuspraegungID
+LEFT JOIN abaDisLagerbestand lb ON lb.Mandant = s.Mandant AND lb.Artikelnummer = s.Artikelnummer AND lb.AuspraegungID = s.AuspraegungID AND lb.Standort = s.Standort
+GO
+CREATE PROCEDURE abaProcDisAutoDispoAuftraegeTemplate @Mandant smallint, @VertriebRealTime datetime
+AS
+BEGIN
+    DELETE FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 1;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT k.Mandant, 1, k.Nr, 0, NEWID(), NEWID(), NULL, k.Standort, k.Artikelnummer, k.AuspraegungID, k.Matchcode, 0, k.SchwundSatz, 1,
+           k.UmrechnungsFaktor, DATEADD(day, k.WiederbeschaffungszeitKomplett, @VertriebRealTime), DATEADD(day, k.WiederbeschaffungszeitKomplett, @VertriebRealTime),
+           k.Wiederbeschaffungszeit, k.Beschaffungszyklus, k.Planungszyklus, k.Prioritaet, 0, k.Lagerfuehrung, k.Produktgruppe, k.WiederVerfuegbarDatum, k.BestandRW
+      FROM (SELECT ROW_NUMBER() OVER (ORDER BY Artikelnummer, AuspraegungID, Standort) AS Nr, * FROM abavwDisAutoDispoKopf
+             WHERE Mandant = @Mandant AND IstBestellartikel = -1 AND IstFertigungsartikel <> -1 AND ISNULL(Stuecklistentyp, 0) = 0) k;
+    SELECT HauptId, InternalId, InternalParentId, Mandant, Standort, Artikelnummer, AuspraegungID, Matchcode, Sollmenge, SchwundSatz, Menge,
+           UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus, Planungszyklus, Prioritaet, FaEbene,
+           Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum, HerkunftTyp
+      FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 1
+     ORDER BY Nr, Pos;
+END
+GO
+CREATE PROCEDURE abaProcDisAutoDispoPpsTemplate @Mandant smallint, @VertriebRealTime datetime
+AS
+BEGIN
+    DELETE FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 2;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT k.Mandant, 2, k.Nr, 0, NEWID(), NEWID(), NULL, k.Standort, k.Artikelnummer, k.AuspraegungID, k.Matchcode, 0, k.SchwundSatz, 1,
+           k.UmrechnungsFaktor, DATEADD(day, k.WiederbeschaffungszeitKomplett, @VertriebRealTime), DATEADD(day, k.WiederbeschaffungszeitKomplett, @VertriebRealTime),
+           k.Wiederbeschaffungszeit, k.Beschaffungszyklus, k.Planungszyklus, k.Prioritaet, 0, k.Lagerfuehrung, k.Produktgruppe, k.WiederVerfuegbarDatum, k.BestandRW
+      FROM (SELECT ROW_NUMBER() OVER (ORDER BY Artikelnummer, AuspraegungID, Standort) AS Nr, * FROM abavwDisAutoDispoKopf
+             WHERE Mandant = @Mandant AND IstFertigungsartikel = -1) k;
+    UPDATE tabaDisAutoDispoTemplate SET InternalId = HauptId WHERE Mandant = @Mandant AND HerkunftTyp = 2;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT h.Mandant, 2, h.Nr, ISNULL(st.Sortierung, 0) + 1, h.HauptId, NEWID(), h.InternalId, h.Standort, c.Artikelnummer, c.AuspraegungID, c.Matchcode,
+           0, c.Schwund, st.Menge, c.UmrechnungsFaktorLME, h.Sollendetermin, h.DisponierenHorizont, c.WiederbeschaffungszeitIntern, c.Beschaffungszyklus,
+           c.Planungszyklus, h.Prioritaet, 1, c.Lagerfuehrung, c.Produktgruppe, NULL, 0
+      FROM tabaDisAutoDispoTemplate h
+     INNER JOIN ELBELORArtikelStueckliste st ON st.Mandant = h.Mandant AND st.Stueckliste = h.Artikelnummer
+     INNER JOIN abaDisArtikel c ON c.Mandant = st.Mandant AND c.Artikelnummer = st.Element AND c.AuspraegungID = ISNULL(st.AuspraegungID, 0)
+     WHERE h.Mandant = @Mandant AND h.HerkunftTyp = 2 AND h.Pos = 0;
+    SELECT HauptId, InternalId, InternalParentId, Mandant, Standort, Artikelnummer, AuspraegungID, Matchcode, Sollmenge, SchwundSatz, Menge,
+           UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus, Planungszyklus, Prioritaet, FaEbene,
+           Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum, HerkunftTyp
+      FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 2
+     ORDER BY Nr, Pos;
+END
+GO
+CREATE PROCEDURE abaProcDisAutoDispoStuecklistenTemplate @Mandant smallint, @VertriebRealTime datetime
+AS
+BEGIN
+    DELETE FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 3;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT k.Mandant, 3, k.Nr, 0, NEWID(), NEWID(), NULL, k.Standort, k.Artikelnummer, k.AuspraegungID, k.Matchcode, 0, k.SchwundSatz, 1,
+           k.UmrechnungsFaktor, DATEADD(day, k.WiederbeschaffungszeitKomplett, @VertriebRealTime), DATEADD(day, k.WiederbeschaffungszeitKomplett, @VertriebRealTime),
+           k.Wiederbeschaffungszeit, k.Beschaffungszyklus, k.Planungszyklus, k.Prioritaet, 0, k.Lagerfuehrung, k.Produktgruppe, k.WiederVerfuegbarDatum, k.BestandRW
+      FROM (SELECT ROW_NUMBER() OVER (ORDER BY Artikelnummer, AuspraegungID, Standort) AS Nr, * FROM abavwDisAutoDispoKopf
+             WHERE Mandant = @Mandant AND IstFertigungsartikel <> -1 AND ISNULL(Stuecklistentyp, 0) <> 0) k;
+    UPDATE tabaDisAutoDispoTemplate SET InternalId = HauptId WHERE Mandant = @Mandant AND HerkunftTyp = 3;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT h.Mandant, 3, h.Nr, ISNULL(st.Sortierung, 0) + 1, h.HauptId, NEWID(), h.InternalId, h.Standort, c.Artikelnummer, c.AuspraegungID, c.Matchcode,
+           0, c.Schwund, st.Menge, c.UmrechnungsFaktorLME, h.Sollendetermin, h.DisponierenHorizont, c.WiederbeschaffungszeitIntern, c.Beschaffungszyklus,
+           c.Planungszyklus, h.Prioritaet, 1, c.Lagerfuehrung, c.Produktgruppe, NULL, 0
+      FROM tabaDisAutoDispoTemplate h
+     INNER JOIN ELBELORArtikelStueckliste st ON st.Mandant = h.Mandant AND st.Stueckliste = h.Artikelnummer
+     INNER JOIN abaDisArtikel c ON c.Mandant = st.Mandant AND c.Artikelnummer = st.Element AND c.AuspraegungID = ISNULL(st.AuspraegungID, 0)
+     WHERE h.Mandant = @Mandant AND h.HerkunftTyp = 3 AND h.Pos = 0;
+    SELECT HauptId, InternalId, InternalParentId, Mandant, Standort, Artikelnummer, AuspraegungID, Matchcode, Sollmenge, SchwundSatz, Menge,
+           UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus, Planungszyklus, Prioritaet, FaEbene,
+           Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum, HerkunftTyp
+      FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 3
+     ORDER BY Nr, Pos;
+END
+GO

@@ -31,11 +31,18 @@ GO
 INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum, USER_ErstelltDatum) VALUES
  (1, 'D-100', 0, 'M-01', '2027-03-01', '2026-09-01'), (1, 'D-100', 0, 'M-02', '2027-05-01', '2026-11-01')
 GO
--- the disposition settings the last run kept (planning cycle 7 days, procurement cycle 14 days, QA time 1 day)
-INSERT INTO abaDisArtikel (Mandant, Artikelnummer, AuspraegungID, Planungszyklus, Beschaffungszyklus, Qualitaetssicherungszeit,
-                           WiederbeschaffungszeitKorrektur, Sicherheitsbestandberechnen, Produktgruppe) VALUES
- (1, 'D-100', 0, 7, 14, 1, 2, -1, 'MEHL'),
- (1, 'D-200', 0, 7, 7, 0, 0, 0, 'BROT')
+-- the articles as the last run kept them (planning cycle 7 days, procurement cycle 14 days, QA time 1 day)
+INSERT INTO abaDisArtikel (Mandant, Artikelnummer, AuspraegungID, Matchcode, Lagerfuehrung, Chargenpflicht, IstBestellartikel, IstFertigungsartikel,
+                           UmrechnungsFaktorLME, Schwund, Wiederbeschaffungszeit, WiederbeschaffungszeitIntern, WiederbeschaffungszeitKomplett,
+                           Planungszyklus, Beschaffungszyklus, Qualitaetssicherungszeit, WiederbeschaffungszeitKorrektur, Sicherheitsbestandberechnen,
+                           RestlaufzeitGewoehlich, Produktgruppe) VALUES
+ (1, 'D-100', 0, 'Mehl Type 550', -1, 1, -1, 0, 1, 0, 5, 8, 15, 7, 14, 1, 2, -1, 181, 'MEHL'),
+ (1, 'D-200', 0, 'Brot 1 kg', -1, 0, 0, -1, 1, 0, 2, 2, 9, 7, 7, 0, 0, 0, 0, 'BROT')
+GO
+DELETE FROM ELBELORArtikelStueckliste WHERE Mandant = 1 AND Stueckliste = 'D-200'
+GO
+-- a loaf takes 0.6 kg of flour
+INSERT INTO ELBELORArtikelStueckliste (Mandant, Stueckliste, Element, AuspraegungID, Menge, Sortierung) VALUES (1, 'D-200', 'D-100', 0, 0.6, 1)
 GO
 INSERT INTO abaDisArtikelStatistik (Mandant, Artikelnummer, AuspraegungID, Standort, SicherheitsMenge, PlanOffenVergangenheit, Prioritaet,
                                     RavMengeOffen, RahmenvertragBeginn) VALUES
