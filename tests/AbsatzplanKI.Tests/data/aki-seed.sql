@@ -70,3 +70,15 @@ INSERT INTO abaDisRessListe (Mandant, Artikelnummer, AuspraegungIDKopf, Matchcod
                              UmrechnungsFaktor, Lagermengeneinheit, ResslistenEbene) VALUES
  (1, 'K-100', 0, 'Kaffee 500 g; gemahlen', 'K-900', 0, 'Rohkaffee; gruen', 0.55, 1, 'kg', 1)
 GO
+-- stock movements: two sales issues count for the forecast, a transfer does not; a receipt (stock effect 1)
+DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart IN ('KIV', 'KUM', 'KZU')
+GO
+DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = 1 AND BuchungsID BETWEEN 9201 AND 9210
+GO
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung, USER_IstAbsatzplanKIWirksam) VALUES
+ (1, 'KIV', 'Verkauf', -1, -1), (1, 'KUM', 'Umlagerung', 0, 0), (1, 'KZU', 'Zugang', 1, 0)
+GO
+INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, MengeBasis) VALUES
+ (1, 9201, 'KIV', '2026-10-05', 'K-100', 0, 8), (1, 9202, 'KIV', '2026-10-20', 'K-100', 0, 7), (1, 9203, 'KUM', '2026-10-21', 'K-100', 0, 50),
+ (1, 9204, 'KZU', '2026-10-02', 'K-100', 0, 40)
+GO
