@@ -1107,6 +1107,7 @@ GO
 ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
 GO
 CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO
 -- 010 (belnetor.Mde)
 CREATE TABLE USysSetup (
     Tree varchar(255) NOT NULL,
