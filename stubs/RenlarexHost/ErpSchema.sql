@@ -1457,6 +1457,143 @@ CREATE TABLE KHKIVBelegeKorrekturen (
     Benutzer varchar(128) NULL
 )
 GO
+-- 035 (print processes, print marks), 014, 040: ERP tables the print engine, the Excel export and the RealTimeData macros use.
+GO
+CREATE TABLE ELBELORDruckprozesse2 (
+    TAN int NOT NULL,
+    Mandant smallint NOT NULL,
+    Typ smallint NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    Variante varchar(255) NULL,
+    PRIMARY KEY (TAN, Mandant)
+)
+GO
+CREATE TABLE ELBELORDruckprozesseBelegarten2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckprozessTAN int NOT NULL,
+    Belegkennzeichen varchar(255) NOT NULL,
+    IstStandard smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelege2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckprozessTAN int NOT NULL,
+    Druckindex smallint NULL,
+    Bemerkung varchar(255) NULL,
+    BerichtName varchar(255) NULL,
+    Druckmodus smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    IstHauptbeleg smallint NULL,
+    IstErstesExemplarEinOriginal smallint NULL,
+    abaBerichtTyp smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelegeBenutzer2 (
+    TAN int NOT NULL PRIMARY KEY,
+    DruckbelegTAN int NOT NULL,
+    UserName varchar(255) NULL,
+    ComputerName varchar(255) NULL,
+    Drucker1 varchar(255) NULL,
+    Drucker2 varchar(255) NULL,
+    Drucker3 varchar(255) NULL,
+    Papierschacht1 varchar(255) NULL,
+    Papierschacht2 varchar(255) NULL,
+    Papierschacht3 varchar(255) NULL,
+    MitHintergrundbild smallint NULL,
+    DruckerzuordnungAktiv smallint NULL
+)
+GO
+CREATE TABLE ELBELORDruckbelegeKennzeichen (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Typ smallint NOT NULL,
+    Druckbeleg smallint NOT NULL,
+    BerichtName varchar(255) NOT NULL,
+    DruckbelegTAN int NULL,
+    Druckindex smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    Druckkennzeichen smallint NULL,
+    Datum datetime NULL,
+    Mitarbeiter varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID, Typ, Druckbeleg, BerichtName)
+)
+GO
+CREATE TABLE USysMetadataCache (
+    ResourceType varchar(255) NOT NULL,
+    Name varchar(255) NOT NULL,
+    Language varchar(10) NOT NULL,
+    KeyValue varchar(255) NOT NULL,
+    Title varchar(255) NULL,
+    PartnerId varchar(255) NOT NULL,
+    PackageId varchar(255) NOT NULL,
+    GroupName varchar(255) NULL,
+    PRIMARY KEY (ResourceType, KeyValue, Language, PartnerId, PackageId)
+)
+GO
+CREATE TABLE tblPrintMain (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    PrintPosType int NULL,
+    InfodruckID int NULL,
+    InfodruckDatum datetime NULL,
+    PRIMARY KEY (ConnID, ID)
+)
+GO
+ALTER TABLE ELBELORVKBelege ADD Status smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Druckprozess int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD LagerJobID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Status smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Druckprozess int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD LagerJobID int NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD LagerbuchungWirkung smallint NULL
+GO
+CREATE VIEW KHKEKBelege AS SELECT * FROM ELBELOREKBelege
+GO
+CREATE VIEW KHKEKBelegarten AS SELECT * FROM ELBELOREKBelegarten
+GO
+-- The ERP lets the code update its KHK* document views (print status and process): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKBelege_Update INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+CREATE TRIGGER KHKEKBelege_Update INSTEAD OF UPDATE ON KHKEKBelege
+BEGIN
+    UPDATE ELBELOREKBelege SET Status = NEW.Status, Druckprozess = NEW.Druckprozess WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+-- 040: user privileges (Mandant.Security); a right without a row is granted.
+CREATE TABLE USysSecurityPrivileges (
+    UserName varchar(255) NOT NULL,
+    Mandant smallint NOT NULL,
+    Permission varchar(255) NOT NULL,
+    [Option] varchar(255) NOT NULL DEFAULT '',
+    Recht char(1) NOT NULL,
+    Erlaubt smallint NULL,
+    PRIMARY KEY (UserName, Mandant, Permission, [Option], Recht)
+)
+GO
+-- 040: the user's stored preferences (Benutzer.GetPreference/SetPreference).
+CREATE TABLE USysUserPreferences (
+    UserName varchar(255) NOT NULL,
+    Application varchar(255) NOT NULL,
+    Section varchar(255) NOT NULL,
+    Form varchar(255) NOT NULL,
+    Name varchar(255) NOT NULL,
+    Wert varchar(max) NULL,
+    PRIMARY KEY (UserName, Application, Section, Form, Name)
+)
+GO
 -- 001 belnetor.AbsatzplanKI: movement types that count for the sales-plan forecast
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
