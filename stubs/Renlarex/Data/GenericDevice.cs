@@ -112,11 +112,15 @@ namespace Renlarex.OfficeLine.Data
 
     public interface IGenericReader : IDataReader
     {
-        string GetString(string name);
         object GetValue(string name);
+        bool HasRows { get; }
+        string GetString(string name);
         short GetInt16(string name);
         int GetInt32(string name);
         decimal GetDecimal(string name);
+        bool GetDBBoolean(string name);
+        /// <summary>True when the result has a column of that name.</summary>
+        bool Contains(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -315,14 +319,18 @@ namespace Renlarex.OfficeLine.Data
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
         public object GetValue(string name) => _r[name];
-        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(_r[name]);
+        public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
         public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(_r[name]);
-        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(_r[name]);
-        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(_r[name]);
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();
         public bool Read() => _r.Read();
+        public bool HasRows => ((System.Data.Common.DbDataReader)_r).HasRows;
+        private object Named(string name) { var v = _r[name]; return v is DBNull ? null : v; }
+        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(Named(name));
+        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(Named(name));
+        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(Named(name));
+        public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(Named(name));
     }
 
     /// <summary>Single-value lookups: SELECT field FROM table WHERE clause.</summary>

@@ -121,6 +121,37 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             }
         }
 
+        /// <summary>Takes a saved booking back: its stock change is reversed and its row deleted.</summary>
+        public bool Delete()
+        {
+            Errors.Clear();
+            if (BuchungsHandle == 0)
+            {
+                Errors.AppendError(25020, "Die Lagerbuchung ist nicht gespeichert.");
+                return false;
+            }
+            var where = "Mandant = " + _man.Id + " AND BuchungsID = " + BuchungsHandle;
+            int herkunft = _man.MainDevice.Lookup.GetInt32("HerkunftsLPKennung", "ELBELORLagerplatzbuchungen", where);
+            int ziel = _man.MainDevice.Lookup.GetInt32("ZielLPKennung", "ELBELORLagerplatzbuchungen", where);
+            var conn = _man.MainDevice.GenericConnection;
+            conn.BeginTransaction();
+            try
+            {
+                if (ziel != 0) Book(ziel, -1);
+                if (herkunft != 0) Book(herkunft, 1);
+                conn.CreateSqlStringCommand("DELETE FROM ELBELORLagerplatzbuchungen WHERE " + where).ExecuteNonQuery();
+                conn.CommitTransaction();
+                BuchungsHandle = 0;
+                return true;
+            }
+            catch (Exception ex)
+            {
+                conn.RollbackTransaction();
+                Errors.AppendError(25020, ex.Message);
+                return false;
+            }
+        }
+
         bool Data<LagerplatzBuchung>.Save(ref Lagerplatz herkunft, ref Lagerplatz ziel, LagerJob lagerJob, bool trotzWarnungSpeichern, bool mitDispo, bool mitTransaktion, bool mitGarritix, bool nurPruefen)
             => Save(herkunft, ziel, lagerJob, trotzWarnungSpeichern, mitDispo, mitTransaktion, mitGarritix, nurPruefen);
 

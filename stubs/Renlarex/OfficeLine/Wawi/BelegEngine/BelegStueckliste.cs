@@ -1,0 +1,46 @@
+// Stand-in for the Renlarex host: a parts-list line of a document position (Renlarex.OfficeLine.Wawi.BelegEngine.BelegStueckliste).
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Wawi.LagerEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+
+namespace Renlarex.OfficeLine.Wawi.BelegEngine
+{
+    public class BelegStueckliste
+    {
+        public BelegStueckliste Parent { get; set; }
+        public int Handle { get; set; }
+        public int BelegHandle { get; set; }
+        public int VorgangspositionStuecklisteHandle { get; set; }
+        public decimal MengeFaktor { get; set; }
+        public string Artikelnummer { get; set; }
+        public int AuspraegungsHandle { get; set; }
+        public decimal Einzelpreis { get; set; }
+        public bool IstEinzelpreisManuell { get; set; }
+        public decimal MengeBasis { get; set; }
+        public short MengeBasisNks { get; set; } = 3;
+        public int ProjektEKPreisPositionsHandle { get; set; }
+        public Stuecklistentyp Stuecklistentyp { get; set; }
+        public LagerPositionCollection Lagerplatz { get; set; }
+        public BelegStuecklisteCollection Stuecklisten { get; set; }
+        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public Renlarex.OfficeLine.Wawi.Tools.Artikelart Artikelart { get; set; }
+        public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; set; } = new Renlarex.OfficeLine.Shared.ParameterBag();
+        public string Bezeichnung1 { get; set; } = string.Empty;
+        public string Bezeichnung2 { get; set; } = string.Empty;
+        public short ChargenPflicht { get; set; }
+        public string Entnahmeverfahren { get; set; } = string.Empty;
+        public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
+        public int HandleReferenz { get; set; }
+        public bool HatChargenPflicht { get; set; }
+        public bool HatLagerfuehrung { get; set; }
+        public bool HatLagerplatzzuordnung { get; set; }
+        public bool HatSeriennummernPflicht { get; set; }
+        public short MengeLagerNks { get; set; }
+        public string MengeneinheitBasis { get; set; } = string.Empty;
+        public int Preiseinheit { get; set; }
+        public int Preisquotient { get; set; }
+        public decimal Roherloes { get; set; }
+        public short SeriennummernPflicht { get; set; }
+        public decimal UmrechnungsfaktorLagerME { get; set; }
+    }
+}
