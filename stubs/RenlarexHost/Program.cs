@@ -193,7 +193,7 @@ namespace RenlarexHost
         }
 
         /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order.</summary>
+        /// open company's; the others take the command-line arguments in order ({Member=value;...}: an object's properties or fields).</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
             invokeMandant = man;
@@ -303,12 +303,15 @@ namespace RenlarexHost
             }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
-                // an object: {Property=value;Property=value}
+                // an object: {Property=value;Property=value} (public properties or fields)
                 var obj = Activator.CreateInstance(t);
                 foreach (var kv in Pairs(s.Substring(1, s.Length - 2).Split(';')))
                 {
-                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(t.Name + " has no property " + kv.Key);
-                    pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    var fi = pi == null ? t.GetField(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) : null;
+                    if (pi == null && fi == null) throw new ArgumentException(t.Name + " has no property " + kv.Key);
+                    if (pi != null) pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    else fi.SetValue(obj, Convert(kv.Value, fi.FieldType));
                 }
                 return obj;
             }
@@ -324,7 +327,9 @@ namespace RenlarexHost
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
             if (o.GetType().IsClass && o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true)
                 return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
-                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))) + "}";
+                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))
+                                                                 .Concat(o.GetType().GetFields().Where(f => f.FieldType.IsValueType || typeof(IEnumerable).IsAssignableFrom(f.FieldType))
+                                                                 .Select(f => f.Name + "=" + Show(f.GetValue(o))))) + "}";
             return System.Convert.ToString(o, CultureInfo.InvariantCulture);
         }
 
