@@ -138,13 +138,26 @@ namespace RenlarexHost
         private static int FireGarritix(Mandant man, List<string> args)
         {
             var id = GarritixDefinitionManager.ParseListId(args[0]);
+            var bag = new ParameterBag();
+            foreach (var kv in Pairs(args.Skip(1))) bag.StringValues[kv.Key] = kv.Value;
             Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg = null;
+            // a document event gets its document context; another list id whose context the host builds from the bag
+            // (a context type with a static FromBag(Mandant, ParameterBag)) gets that one
             var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
-                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg) ?? new GarritixContextEngine(man, id);
+                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg)
+                        ?? typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
+                               .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))
+                               .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
+                        ?? new GarritixContextEngine(man, id);
             foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
             var ok = GarritixDefinitionManager.Fire(ctx);
             DocumentContexts.After(id, ctx, ok, beleg);
             Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
+            // what the handlers left in the context's own objects
+            foreach (var p in ctx.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance | BindingFlags.DeclaredOnly))
+                if (p.GetValue(ctx) is object v && v.GetType().Namespace?.StartsWith("Renlarex", StringComparison.Ordinal) == true)
+                    Console.WriteLine("  " + p.Name + ": " + string.Join(", ", v.GetType().GetProperties().Where(q => q.GetIndexParameters().Length == 0 && (q.PropertyType.IsValueType || q.PropertyType == typeof(string)))
+                                                                                  .Select(q => q.Name + "=" + Show(q.GetValue(v)))));
             if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
             return ok ? 0 : 3;
         }
@@ -173,11 +186,14 @@ namespace RenlarexHost
             var obj = Activator.CreateInstance(type);
             var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
             Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
+            // the macro variables the call hands back
+            if (type.GetProperty("MacroTempVars", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(obj) is IDictionary<string, object> vars)
+                foreach (var kv in vars) Console.WriteLine("  " + kv.Key + " = " + kv.Value);
             return 0;
         }
 
         /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order.</summary>
+        /// open company's; the others take the command-line arguments in order ({Member=value;...}: an object's properties or fields).</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
             invokeMandant = man;
@@ -335,12 +351,15 @@ namespace RenlarexHost
             }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
-                // an object: {Property=value;Property=value}
+                // an object: {Property=value;Property=value} (public properties or fields)
                 var obj = Activator.CreateInstance(t);
                 foreach (var kv in Pairs(s.Substring(1, s.Length - 2).Split(';')))
                 {
-                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(t.Name + " has no property " + kv.Key);
-                    pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    var fi = pi == null ? t.GetField(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) : null;
+                    if (pi == null && fi == null) throw new ArgumentException(t.Name + " has no property " + kv.Key);
+                    if (pi != null) pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    else fi.SetValue(obj, Convert(kv.Value, fi.FieldType));
                 }
                 return obj;
             }
@@ -356,7 +375,9 @@ namespace RenlarexHost
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
             if (o.GetType().IsClass && o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true)
                 return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
-                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))) + "}";
+                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))
+                                                                 .Concat(o.GetType().GetFields().Where(f => f.FieldType.IsValueType || typeof(IEnumerable).IsAssignableFrom(f.FieldType))
+                                                                 .Select(f => f.Name + "=" + Show(f.GetValue(o))))) + "}";
             return System.Convert.ToString(o, CultureInfo.InvariantCulture);
         }
 
