@@ -1504,6 +1504,25 @@ GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
 
 GO
+-- 030: the user-defined fields (USER_*) of document positions and articles the code reads and writes.
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstMengeVPManuell smallint NULL
+GO
 -- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
 -- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
 GO

@@ -176,6 +176,19 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return cmd;
         }
 
+        /// <summary>Updates the row with the key, or inserts it when there is none.</summary>
+        private void Upsert(string table, object[] key, params object[] nameValues)
+        {
+            var all = key.Concat(nameValues).ToArray();
+            var sets = Enumerable.Range(0, nameValues.Length / 2).Select(i => (string)nameValues[2 * i] + " = @" + (string)nameValues[2 * i]);
+            var where = Enumerable.Range(0, key.Length / 2).Select(i => (string)key[2 * i] + " = @" + (string)key[2 * i]);
+            using (var upd = Command("UPDATE " + table + " SET " + string.Join(", ", sets) + " WHERE " + string.Join(" AND ", where), all))
+                if (upd.ExecuteNonQuery() > 0) return;
+            var names = Enumerable.Range(0, all.Length / 2).Select(i => (string)all[2 * i]).ToList();
+            using (var ins = Command("INSERT INTO " + table + " (" + string.Join(", ", names) + ") VALUES (" + string.Join(", ", names.Select(n => "@" + n)) + ")", all))
+                ins.ExecuteNonQuery();
+        }
+
         private static T Get<T>(IDataRecord r, string name, T def = default(T))
         {
             for (int i = 0; i < r.FieldCount; i++)
@@ -238,10 +251,15 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         Einzelpreis = Get<decimal>(r, "Einzelpreis"),
                         VorgangspositionsHandle = Get<int>(r, "VorPosID"),
                         HandleReferenz = Get<int>(r, "ReferenzBelPosID"),
-                        Liefertermin = Get(r, "Liefertermin", DateTime.MinValue)
+                        Liefertermin = Get(r, "Liefertermin", DateTime.MinValue),
+                        IstErledigt = Get<short>(r, "IstErledigt") != 0
                     };
+                    for (int i = 0; i < r.FieldCount; i++)
+                        if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                            pos.set_UserProperty(r.GetName(i), r.IsDBNull(i) ? null : r.GetValue(i));
                     Positionen.Add(pos);
                 }
+            foreach (var pos in Positionen) pos.LoadArtikelEinheiten();
             return true;
         }
 
@@ -280,27 +298,30 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 }
                 if (Belegjahr == 0) Belegjahr = (short)Belegdatum.Year;
                 if (Periode == 0) Periode = Belegdatum.Year * 1000 + Belegdatum.Month;
-                Command("DELETE FROM " + Table + " WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
-                Command("INSERT INTO " + Table + " (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, Liefertermin, Bruttobetrag, FibuHandle, WKz) "
-                        + "VALUES (@man, @id, @kz, @nr, @datum, @jahr, @per, @konto, @vor, @ref, @bearb, @lt, @brutto, @fibu, @wkz)",
-                    "man", Mandant.Id, "id", Handle, "kz", Belegart?.Kennzeichen, "nr", Belegnummer, "datum", Belegdatum, "jahr", Belegjahr, "per", Periode,
-                    "konto", A0Konto, "vor", VorgangsHandle, "ref", HandleReferenzbeleg, "bearb", Bearbeiter, "lt", Liefertermin == DateTime.MinValue ? (object)null : Liefertermin,
-                    "brutto", Bruttobetrag, "fibu", FibuHandle, "wkz", Wkz).ExecuteNonQuery();
+                Upsert(Table, new object[] { "Mandant", Mandant.Id, "BelID", Handle },
+                    "Belegkennzeichen", Belegart?.Kennzeichen, "Belegnummer", Belegnummer, "Belegdatum", Belegdatum, "Belegjahr", Belegjahr, "Periode", Periode,
+                    "A0Empfaenger", A0Konto, "VorID", VorgangsHandle, "ReferenzBelID", HandleReferenzbeleg, "Bearbeiter", Bearbeiter,
+                    "Liefertermin", Liefertermin == DateTime.MinValue ? (object)null : Liefertermin, "Bruttobetrag", Bruttobetrag, "FibuHandle", FibuHandle, "WKz", Wkz, "SaveStatus", (short)2);
                 if (VorgangsHandle != 0)
                 {
                     Command("DELETE FROM " + Table + "Vorgaenge WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
                     Command("INSERT INTO " + Table + "Vorgaenge (Mandant, BelID, VorID) VALUES (@man, @id, @vor)", "man", Mandant.Id, "id", Handle, "vor", VorgangsHandle).ExecuteNonQuery();
                 }
-                Command("DELETE FROM " + PositionTable + " WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
+                foreach (var p in Positionen.DeleteCollection.Where(p => p.Handle != 0))
+                    Command("DELETE FROM " + PositionTable + " WHERE Mandant = @man AND BelPosID = @pos", "man", Mandant.Id, "pos", p.Handle).ExecuteNonQuery();
+                var columns = Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(dev.GenericConnection, PositionTable);
                 foreach (var p in Positionen)
                 {
                     if (p.Handle == 0) p.Handle = dev.GetTan(PositionTable, Mandant.Id);
-                    Command("INSERT INTO " + PositionTable + " (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, VorPosID, ReferenzBelPosID, Liefertermin) "
-                            + "VALUES (@man, @id, @pos, @nr, @typ, @art, @ausp, @bez, @me, @menge, @mengeb, @ep, @gp, @vorpos, @ref, @lt)",
-                        "man", Mandant.Id, "id", Handle, "pos", p.Handle, "nr", p.Positionsnummer, "typ", (int)p.Positionstyp, "art", p.Artikelnummer, "ausp", p.AuspraegungsHandle,
-                        "bez", p.Bezeichnung1, "me", p.Mengeneinheit, "menge", p.Menge, "mengeb", p.MengeBasis, "ep", p.Einzelpreis, "gp", p.Gesamtpreis, "vorpos", p.VorgangspositionsHandle,
-                        "ref", p.HandleReferenz, "lt", p.Liefertermin == DateTime.MinValue ? (object)null : p.Liefertermin).ExecuteNonQuery();
+                    var values = new List<object> { "BelID", Handle, "Position", p.Positionsnummer, "Positionstyp", (int)p.Positionstyp, "Artikelnummer", p.Artikelnummer,
+                        "AuspraegungID", p.AuspraegungsHandle, "Bezeichnung1", p.Bezeichnung1, "Mengeneinheit", p.Mengeneinheit, "Menge", p.Menge, "MengeBasis", p.MengeBasis,
+                        "Einzelpreis", p.Einzelpreis, "Gesamtpreis", p.Gesamtpreis, "VorPosID", p.VorgangspositionsHandle, "ReferenzBelPosID", p.HandleReferenz,
+                        "Liefertermin", p.Liefertermin == DateTime.MinValue ? (object)null : p.Liefertermin, "IstErledigt", (short)(p.IstErledigt ? -1 : 0) };
+                    // the user-defined fields of the position that the table has as columns
+                    foreach (var f in p.UserProperties.Where(f => columns.Contains(f.Name))) { values.Add(f.Name); values.Add(f.Value); }
+                    Upsert(PositionTable, new object[] { "Mandant", Mandant.Id, "BelPosID", p.Handle }, values.ToArray());
                 }
+                Positionen.DeleteCollection.Clear();
                 dev.GenericConnection.CommitTransaction();
                 Speichermode = BelegSpeicherstatus.Gespeichert;
                 return true;

@@ -92,8 +92,36 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + (artikelnummer ?? string.Empty).Replace("'", "''") + "'";
             if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0) return;
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
-            BasisMengeneinheit = man.MainDevice.Lookup.GetString("Basismengeneinheit", "ELBELORArtikel", where);
-            if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = BasisMengeneinheit;
+            LoadArtikelEinheiten();
+            if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
+        }
+
+        /// <summary>Units, conversion factors and decimals of the position's article (ELBELORArtikel).</summary>
+        internal void LoadArtikelEinheiten()
+        {
+            var man = Parent?.Mandant;
+            if (man == null || string.IsNullOrEmpty(Artikelnummer)) return;
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "SELECT Basismengeneinheit, DezimalstellenBasis, Verkaufsmengeneinheit, UmrechnungsfaktorVK, DezimalstellenVK, VerpackungseinheitVK, UmrechnungsfaktorVPVK, UmrechnungsFaktorLME, DezimalstellenLager FROM ELBELORArtikel WHERE Mandant = @m AND Artikelnummer = @a";
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "a", Artikelnummer);
+                using (var r = cmd.ExecuteReader())
+                {
+                    if (!r.Read()) return;
+                    BasisMengeneinheit = r.IsDBNull(0) ? null : r.GetString(0);
+                    MengeBasisNks = r.IsDBNull(1) ? (short)0 : ConversionHelper.ToInt16(r.GetValue(1));
+                    HandelMengeneinheit = r.IsDBNull(2) ? BasisMengeneinheit : r.GetString(2);
+                    UmrechnungsfaktorHandelME = r.IsDBNull(3) ? 1m : ConversionHelper.ToDecimal(r.GetValue(3));
+                    MengeHandelNks = r.IsDBNull(4) ? (short)0 : ConversionHelper.ToInt16(r.GetValue(4));
+                    VKVerpackungsMengeneinheit = r.IsDBNull(5) ? null : r.GetString(5);
+                    VKUmrechnungsfaktorVerpackungsME = r.IsDBNull(6) ? 1m : ConversionHelper.ToDecimal(r.GetValue(6));
+                    UmrechnungsfaktorLagerME = r.IsDBNull(7) ? 1m : ConversionHelper.ToDecimal(r.GetValue(7));
+                    MengeLagerNks = r.IsDBNull(8) ? (short)0 : ConversionHelper.ToInt16(r.GetValue(8));
+                    VKMengeVerpackungNks = MengeHandelNks;
+                }
+            }
         }
 
         private decimal Faktor()
