@@ -1325,6 +1325,8 @@ ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
 GO
+ALTER TABLE ELBELORVKBelegarten ADD AnzeigeIndex smallint NULL
+GO
 ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD Belegdatum datetime NULL
@@ -1410,6 +1412,8 @@ GO
 ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD AnzeigeIndex smallint NULL
 GO
 CREATE TABLE KHKOPHauptsatz (
     Mandant smallint NOT NULL,
@@ -1503,6 +1507,32 @@ CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePosition
 GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
 
+GO
+-- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
+BEGIN
+    UPDATE ELBELORVKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKEKVorgaengePositionen
+BEGIN
+    UPDATE ELBELOREKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelege_Update030 INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Kommissionierungsfreigabe = NEW.Kommissionierungsfreigabe, A0EinmalkundeAdrNr = NEW.A0EinmalkundeAdrNr WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
 GO
 -- 030: the user-defined fields (USER_*) of document positions and articles the code reads and writes.
 ALTER TABLE ELBELORVKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
