@@ -1508,6 +1508,16 @@ GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
 
 GO
+CREATE TABLE ELBELORBelegnachweise (
+    Mandant smallint NOT NULL,
+    Nummernkreis varchar(255) NOT NULL,
+    Jahr smallint NOT NULL,
+    BelegNummer int NULL,
+    PRIMARY KEY (Mandant, Nummernkreis, Jahr)
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD KtoTyp smallint NULL
+GO
 -- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
 CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
 BEGIN

@@ -52,3 +52,16 @@ VALUES (1, 1, 301, 71, '1', 1, 'A-100', 0, 'Schraube M8', 'Stk', 48, 48, 0.25, 1
 GO
 INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) VALUES (1, 2026012, 2026, 12, '2026-12-01', '2026-12-31', 0)
 GO
+-- an invoice handed to accounting (FiBu handle 9001) with its open item
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, WKz, SaveStatus, FibuHandle)
+VALUES (1, 3, 'VVR', 8001, '2026-12-12', 2026, 2026012, 'D100', 1, 2, 'sa', 'EUR', 2, 9001)
+GO
+INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 3, 1)
+GO
+INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis)
+VALUES (1, 3, 301, 11, '1', 1, 'A-100', 0, 'Schraube M8', 'Stk', 36, 36, 0.5, 18)
+GO
+INSERT INTO KHKOPHauptsatz (Mandant, TAN, Kto, Adresse, Belegnummer, Betrag) VALUES (1, 9001, 'D100', 100, '8001', 18)
+GO
+INSERT INTO KHKOPNebensatz (Mandant, Tan, Periode, Betrag) VALUES (1, 9001, 2026012, 18)
+GO

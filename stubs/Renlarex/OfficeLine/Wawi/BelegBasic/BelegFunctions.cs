@@ -1,5 +1,6 @@
 // Stand-in for the Renlarex host: document functions (Renlarex.OfficeLine.Wawi.BelegBasic.BelegFunctions). Deleting the
-// accounting (FiBu) side of a document removes its open items (the KHKOPHauptsatz/KHKOPNebensatz rows whose TAN is one of the FiBu handles).
+// accounting (FiBu) side of a document removes its open items (the KHKOPHauptsatz/KHKOPNebensatz rows whose TAN is one of the FiBu handles)
+// and the document's FiBu handle.
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
@@ -22,6 +23,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
                         Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "h", handle);
                         cmd.ExecuteNonQuery();
                     }
+            }
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "UPDATE " + (erfassungsart == Erfassungsart.Verkauf ? "ELBELORVKBelege" : "ELBELOREKBelege") + " SET FibuHandle = 0 WHERE Mandant = @m AND BelID = @b";
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "b", belId);
+                cmd.ExecuteNonQuery();
             }
             return true;
         }
