@@ -1267,6 +1267,12 @@ ALTER TABLE ELBELORVKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD RabattAbsolut3 smallint NULL
 GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag3 decimal(21,8) NULL
+GO
 ALTER TABLE ELBELORVKBelege ADD Interessent smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD Kommissionierungsfreigabe smallint NULL
@@ -1360,6 +1366,12 @@ GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag3 decimal(21,8) NULL
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD Position varchar(255) NULL
 GO

@@ -176,6 +176,17 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return cmd;
         }
 
+        /// <summary>The next number of the table's counter (USysTan) that no row of the company uses yet.</summary>
+        private int NewId(string table, string column)
+        {
+            while (true)
+            {
+                var id = Mandant.MainDevice.GetTan(table, Mandant.Id);
+                using (var cmd = Command("SELECT COUNT(*) FROM " + table + " WHERE Mandant = @man AND " + column + " = @id", "man", Mandant.Id, "id", id))
+                    if (Convert.ToInt32(cmd.ExecuteScalar(), CultureInfo.InvariantCulture) == 0) return id;
+            }
+        }
+
         /// <summary>Updates the row with the key, or inserts it when there is none.</summary>
         private void Upsert(string table, object[] key, params object[] nameValues)
         {
@@ -293,8 +304,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             {
                 if (Handle == 0)
                 {
-                    Handle = dev.GetTan(Table, Mandant.Id);
-                    Belegnummer = dev.GetTan(Table + "." + Belegart?.Kennzeichen, Mandant.Id);
+                    Handle = NewId(Table, "BelID");
+                    // the next number of the document type's number range
+                    using (var cmd = Command("SELECT MAX(Belegnummer) FROM " + Table + " WHERE Mandant = @man AND Belegkennzeichen = @kz", "man", Mandant.Id, "kz", Belegart?.Kennzeichen))
+                    {
+                        var last = cmd.ExecuteScalar();
+                        Belegnummer = (last == null || last is DBNull ? 0 : Convert.ToInt32(last, CultureInfo.InvariantCulture)) + 1;
+                    }
                 }
                 if (Belegjahr == 0) Belegjahr = (short)Belegdatum.Year;
                 if (Periode == 0) Periode = Belegdatum.Year * 1000 + Belegdatum.Month;
@@ -312,7 +328,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 var columns = Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(dev.GenericConnection, PositionTable);
                 foreach (var p in Positionen)
                 {
-                    if (p.Handle == 0) p.Handle = dev.GetTan(PositionTable, Mandant.Id);
+                    if (p.Handle == 0) p.Handle = NewId(PositionTable, "BelPosID");
                     var values = new List<object> { "BelID", Handle, "Position", p.Positionsnummer, "Positionstyp", (int)p.Positionstyp, "Artikelnummer", p.Artikelnummer,
                         "AuspraegungID", p.AuspraegungsHandle, "Bezeichnung1", p.Bezeichnung1, "Mengeneinheit", p.Mengeneinheit, "Menge", p.Menge, "MengeBasis", p.MengeBasis,
                         "Einzelpreis", p.Einzelpreis, "Gesamtpreis", p.Gesamtpreis, "VorPosID", p.VorgangspositionsHandle, "ReferenzBelPosID", p.HandleReferenz,
@@ -335,8 +351,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         }
 
         /// <summary>Makes this (new) document a document of type <paramref name="belegKennzeichen"/> from source document
-        /// <paramref name="belegHandle"/>: header, process and, with <paramref name="mitPositionen"/>, the positions.</summary>
-        public bool Transform(int belegHandle, string belegKennzeichen, DateTime applicationDate, short applicationYear, bool istVorverkaufsbeleg, bool mitPositionen)
+        /// <paramref name="belegHandle"/>: type, date, account, currency, delivery date and process; the positions are
+        /// taken over by AddBelegPositionen.</summary>
+        public bool Transform(int belegHandle, string belegKennzeichen, DateTime applicationDate, short applicationYear, bool istVorverkaufsbeleg, bool mitVorgang)
         {
             var quelle = new Beleg(Mandant, Erfassungsart);
             if (!quelle.Load(belegHandle))
@@ -355,7 +372,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, VorID = quelle.VorgangsHandle };
             HandleReferenzbeleg = belegHandle;
             BelegHerkunft = Belegherkunft.Transformation;
-            if (mitPositionen) AddBelegPositionen(belegHandle, true);
             return true;
         }
 
