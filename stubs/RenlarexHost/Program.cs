@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -181,7 +181,61 @@ namespace RenlarexHost
         private static int Invoke(Mandant man, List<string> args)
         {
             invokeMandant = man;
+            if (args[0].EndsWith(")") && args[0].Contains("(")) return InvokeObject(man, args);
             return (int)InvokeCore(man, args, false);
+        }
+
+        /// <summary>invoke Namespace.Type(arg,…) .Method [arg]… .Method [arg]…: makes one object (host parameters of the
+        /// constructor filled as for a call) and calls its methods one after the other, printing each result.</summary>
+        private static int InvokeObject(Mandant man, List<string> args)
+        {
+            int open = args[0].IndexOf('(');
+            var typeName = args[0].Substring(0, open);
+            var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
+                       ?? throw new ArgumentException("no type " + typeName);
+            var inner = args[0].Substring(open + 1, args[0].Length - open - 2);
+            var ctorArgs = inner.Length == 0 ? new List<string>() : inner.Split(',').ToList();
+            var errors = new ApplicationStateInfo();
+            var target = Call(man, type.GetConstructors().Cast<MethodBase>(), ctorArgs, errors, null, out var _)
+                         ?? throw new ArgumentException("no constructor of " + typeName + " taking " + ctorArgs.Count + " argument(s)");
+            Console.WriteLine("new " + type.Name + "(" + inner + ")");
+            var calls = new List<List<string>>();
+            foreach (var a in args.Skip(1))
+                if (a.StartsWith(".", StringComparison.Ordinal)) calls.Add(new List<string> { a.Substring(1) });
+                else if (calls.Count > 0) calls.Last().Add(a);
+            foreach (var c in calls)
+            {
+                var result = Call(man, type.GetMethods(BindingFlags.Public | BindingFlags.Instance).Where(m => m.Name == c[0]), c.Skip(1).ToList(), errors, target, out var found);
+                if (!found) throw new ArgumentException("no method " + c[0] + " of " + typeName + " taking " + (c.Count - 1) + " argument(s)");
+                Console.WriteLine("." + c[0] + " = " + Show(result));
+            }
+            if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
+            return 0;
+        }
+
+        private static object Call(Mandant man, IEnumerable<MethodBase> candidates, List<string> values, ApplicationStateInfo errors, object target, out bool found)
+        {
+            foreach (var m in candidates)
+            {
+                var ps = m.GetParameters();
+                var own = ps.Where(p => !IsHostParameter(p.ParameterType)).ToList();
+                if (values.Count < own.Count(p => !p.IsOptional) || values.Count > own.Count) continue;
+                int next = 0;
+                object[] call;
+                try
+                {
+                    call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
+                }
+                catch (Exception e) when (e is FormatException || e is ArgumentException || e is InvalidCastException || e is OverflowException)
+                {
+                    continue;
+                }
+                found = true;
+                return m is ConstructorInfo ci ? ci.Invoke(call) : m.Invoke(target, call);
+            }
+            found = false;
+            return null;
         }
 
         private static object InvokeCore(Mandant man, List<string> args, bool nested)
@@ -306,7 +360,7 @@ namespace RenlarexHost
             if (o is string s) return "\"" + s + "\"";
             if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
-            if (o.GetType().IsClass && o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true)
+            if (o.GetType().IsClass && (o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true || o is Renlarex.OfficeLine.Data.Entities.EntityItem))
                 return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
                                                                  .Select(p => p.Name + "=" + Show(p.GetValue(o)))) + "}";
             return System.Convert.ToString(o, CultureInfo.InvariantCulture);
