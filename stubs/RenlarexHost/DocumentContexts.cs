@@ -19,15 +19,17 @@ namespace RenlarexHost
     internal static class DocumentContexts
     {
         /// <summary>The context for a document list id, or null when the id is none or no BelID is given.</summary>
-        public static GarritixContextEngine Create(Mandant man, L id, Dictionary<string, string> args, out Beleg beleg)
+        public static GarritixContextEngine Create(Mandant man, L id, Dictionary<string, string> args, ref Beleg beleg)
         {
-            beleg = null;
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
                       : name.StartsWith("EK", StringComparison.Ordinal) || name.EndsWith("EK", StringComparison.Ordinal) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf;
-            beleg = new Beleg(man, erf);
-            if (!beleg.Load(int.Parse(belId, CultureInfo.InvariantCulture))) throw new ArgumentException("document " + erf + " " + belId + " not found: " + beleg.Errors.GetDescriptionSummary());
+            if (beleg == null)
+            {
+                beleg = new Beleg(man, erf);
+                if (!beleg.Load(int.Parse(belId, CultureInfo.InvariantCulture))) throw new ArgumentException("document " + erf + " " + belId + " not found: " + beleg.Errors.GetDescriptionSummary());
+            }
             var pos = args.TryGetValue("Position", out var p) ? beleg.Positionen[int.Parse(p, CultureInfo.InvariantCulture) - 1] : beleg.Positionen.FirstOrDefault();
             if (pos != null && args.ContainsKey("Position")) pos.Bag.ShortValues["IsSelected"] = -1;
             var container = new DataContainer();

@@ -1530,6 +1530,18 @@ CREATE TABLE ELBELORBelegnachweise (
 GO
 ALTER TABLE ELBELORKontokorrent ADD KtoTyp smallint NULL
 GO
+CREATE TABLE ELBELOREKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenLager AS SELECT * FROM ELBELOREKBelegePositionenLager
+GO
 -- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
 CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
 BEGIN

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
-//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
+//                list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
 //                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
 using System;
 using System.Collections;
@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -135,18 +135,24 @@ namespace RenlarexHost
             catch (Exception) { return t.Name; }
         }
 
+        /// <summary>garritix Id[+Id…] name=value…: the events in turn; document events share one document object, as the
+        /// host's events of one document do.</summary>
         private static int FireGarritix(Mandant man, List<string> args)
         {
-            var id = GarritixDefinitionManager.ParseListId(args[0]);
             Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg = null;
-            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
-                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg) ?? new GarritixContextEngine(man, id);
-            foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
-            var ok = GarritixDefinitionManager.Fire(ctx);
-            DocumentContexts.After(id, ctx, ok, beleg);
-            Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
-            if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
-            return ok ? 0 : 3;
+            foreach (var name in args[0].Split('+'))
+            {
+                var id = GarritixDefinitionManager.ParseListId(name);
+                var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
+                          : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), ref beleg) ?? new GarritixContextEngine(man, id);
+                foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
+                var ok = GarritixDefinitionManager.Fire(ctx);
+                DocumentContexts.After(id, ctx, ok, beleg);
+                Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
+                if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
+                if (!ok) return 3;
+            }
+            return 0;
         }
 
         private static IEnumerable<Type> Find(List<Assembly> assemblies, Type baseType) =>

@@ -65,3 +65,20 @@ INSERT INTO KHKOPHauptsatz (Mandant, TAN, Kto, Adresse, Belegnummer, Betrag) VAL
 GO
 INSERT INTO KHKOPNebensatz (Mandant, Tan, Periode, Betrag) VALUES (1, 9001, 2026012, 18)
 GO
+-- a goods receipt (EK BelID 2) whose position books 48 pieces into bin HL-01, which holds 10; stock top-up switched on (property 250204306)
+INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (1, 1, 'HL', 'HL-01', 'Hauptlager 01', 0)
+GO
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'ZM', 'Zugang manuell', 1)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 1, 1, 'A-100', 0, 10)
+GO
+INSERT INTO ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, WKz, SaveStatus)
+VALUES (1, 2, 'EEW', 7101, '2026-12-15', 2026, 2026012, 'K200', 7, 1, 'sa', 'EUR', 2)
+GO
+INSERT INTO ELBELOREKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis)
+VALUES (1, 2, 401, 71, '1', 1, 'A-100', 0, 'Schraube M8', 'Stk', 48, 48, 0.25, 12)
+GO
+INSERT INTO ELBELOREKBelegePositionenLager (Mandant, BelPosID, PlatzID, Menge, MengeBasis, LagerbuchungID) VALUES (1, 401, 1, 48, 48, 0)
+GO
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250204306, 0, 1, '1', '*')
+GO

@@ -260,6 +260,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         Menge = Get<decimal>(r, "Menge"),
                         MengeBasis = Get<decimal>(r, "MengeBasis"),
                         Einzelpreis = Get<decimal>(r, "Einzelpreis"),
+                        Gesamtpreis = Get<decimal>(r, "Gesamtpreis"),
                         VorgangspositionsHandle = Get<int>(r, "VorPosID"),
                         HandleReferenz = Get<int>(r, "ReferenzBelPosID"),
                         Liefertermin = Get(r, "Liefertermin", DateTime.MinValue),
@@ -271,6 +272,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                     Positionen.Add(pos);
                 }
             foreach (var pos in Positionen) pos.LoadArtikelEinheiten();
+            // the stock places of the positions (purchase documents: KHKEKBelegePositionenLager)
+            if (Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(Mandant.MainDevice.GenericConnection, PositionTable + "Lager").Count > 0)
+                foreach (var pos in Positionen)
+                    using (var cmd = Command("SELECT PlatzID, Menge, MengeBasis FROM " + PositionTable + "Lager WHERE Mandant = @man AND BelPosID = @pos", "man", Mandant.Id, "pos", pos.Handle))
+                    using (var r = cmd.ExecuteReader())
+                        while (r.Read())
+                        {
+                            pos.Lagerplatz = pos.Lagerplatz ?? new LagerPositionCollection();
+                            pos.Lagerplatz.Add(new LagerPosition { PlatzHandle = Get<int>(r, "PlatzID"), Menge = Get<decimal>(r, "Menge"), MengeBasis = Get<decimal>(r, "MengeBasis") });
+                        }
             return true;
         }
 
