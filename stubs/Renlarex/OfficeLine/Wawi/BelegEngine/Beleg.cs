@@ -176,6 +176,15 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return cmd;
         }
 
+        private bool ObjectExists(string name)
+        {
+            using (var cmd = Command("SELECT OBJECT_ID(@name)", "name", name))
+            {
+                var v = cmd.ExecuteScalar();
+                return v != null && !(v is DBNull);
+            }
+        }
+
         /// <summary>The next number of the table's counter (USysTan) that no row of the company uses yet.</summary>
         private int NewId(string table, string column)
         {
@@ -273,7 +282,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 }
             foreach (var pos in Positionen) pos.LoadArtikelEinheiten();
             // the stock places of the positions (purchase documents: KHKEKBelegePositionenLager)
-            if (Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(Mandant.MainDevice.GenericConnection, PositionTable + "Lager").Count > 0)
+            if (ObjectExists(PositionTable + "Lager"))
                 foreach (var pos in Positionen)
                     using (var cmd = Command("SELECT PlatzID, Menge, MengeBasis FROM " + PositionTable + "Lager WHERE Mandant = @man AND BelPosID = @pos", "man", Mandant.Id, "pos", pos.Handle))
                     using (var r = cmd.ExecuteReader())
