@@ -1308,6 +1308,12 @@ ALTER TABLE ELBELORVKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD RabattAbsolut3 smallint NULL
 GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag3 decimal(21,8) NULL
+GO
 ALTER TABLE ELBELORVKBelege ADD Interessent smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD Kommissionierungsfreigabe smallint NULL
@@ -1366,6 +1372,8 @@ ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
 GO
+ALTER TABLE ELBELORVKBelegarten ADD AnzeigeIndex smallint NULL
+GO
 ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD Belegdatum datetime NULL
@@ -1399,6 +1407,12 @@ GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag3 decimal(21,8) NULL
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD Position varchar(255) NULL
 GO
@@ -1451,6 +1465,8 @@ GO
 ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD AnzeigeIndex smallint NULL
 GO
 CREATE TABLE KHKOPHauptsatz (
     Mandant smallint NOT NULL,
@@ -1544,6 +1560,73 @@ CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePosition
 GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
 
+GO
+CREATE TABLE ELBELORBelegnachweise (
+    Mandant smallint NOT NULL,
+    Nummernkreis varchar(255) NOT NULL,
+    Jahr smallint NOT NULL,
+    BelegNummer int NULL,
+    PRIMARY KEY (Mandant, Nummernkreis, Jahr)
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD KtoTyp smallint NULL
+GO
+CREATE TABLE ELBELOREKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenLager AS SELECT * FROM ELBELOREKBelegePositionenLager
+GO
+-- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
+BEGIN
+    UPDATE ELBELORVKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKEKVorgaengePositionen
+BEGIN
+    UPDATE ELBELOREKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelege_Update030 INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Kommissionierungsfreigabe = NEW.Kommissionierungsfreigabe, A0EinmalkundeAdrNr = NEW.A0EinmalkundeAdrNr WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+-- 030: the user-defined fields (USER_*) of document positions and articles the code reads and writes.
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstMengeVPManuell smallint NULL
 GO
 -- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
 -- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
