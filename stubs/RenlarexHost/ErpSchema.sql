@@ -1324,25 +1324,17 @@ ALTER TABLE ELBELORVKBelegePositionen ADD Position varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Positionstyp smallint NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
-GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung1 varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Mengeneinheit varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Menge decimal(21,8) NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
-GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Einzelpreis decimal(21,8) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Gesamtpreis decimal(21,8) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD ReferenzBelPosID int NULL
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD IstErledigt smallint NULL
 GO
@@ -1545,8 +1537,6 @@ CREATE TABLE ELBELORDispoStapelPositionen (
     Kostentraeger varchar(255) NULL,
     PRIMARY KEY (Mandant, ID)
 )
-GO
-CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
 GO
 CREATE VIEW KHKEKBelegePositionen AS SELECT * FROM ELBELOREKBelegePositionen
 GO
