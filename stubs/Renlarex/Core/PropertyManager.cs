@@ -10,8 +10,9 @@ namespace Renlarex.Core.Tools
         private readonly Mandant _man;
         public PropertyManager(Mandant man) { _man = man; }
 
-        public PropertiesAllUsers PropertiesAllUsers => _all ?? (_all = new PropertiesAllUsers(this));
-        private PropertiesAllUsers _all;
+        /// <summary>The company settings that hold for every user.</summary>
+        public MandantProperties PropertiesAllUsers => _all ?? (_all = new MandantProperties(this));
+        private MandantProperties _all;
 
         public object GetValue(int id)
         {
@@ -25,6 +26,9 @@ namespace Renlarex.Core.Tools
                 return v is DBNull ? null : v;
             }
         }
+
+        public object GetValue(int id, bool allUsers) => GetValue(id);
+        public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
 
         public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
         public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));

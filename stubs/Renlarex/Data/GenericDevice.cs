@@ -122,9 +122,9 @@ namespace Renlarex.OfficeLine.Data
     public interface IGenericReader : IDataReader, IGenericRecord
     {
         bool HasRows { get; }
+        object GetValue(string name);
         /// <summary>True when the result has a column of that name.</summary>
         bool Contains(string name);
-        object GetValue(string name);
     }
 
     public class GenericConnection : IDisposable
@@ -335,8 +335,8 @@ namespace Renlarex.OfficeLine.Data
         public DataTable GetSchemaTable() => _r.GetSchemaTable();
         public string GetString(int i) => _r.GetString(i);
         public object GetValue(int i) => _r.GetValue(i);
-        public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
         public object GetValue(string name) => _r[name];
+        public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();

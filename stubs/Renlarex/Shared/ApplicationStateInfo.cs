@@ -74,6 +74,8 @@ namespace Renlarex.OfficeLine.Shared
             target.Add(this);
             _items.Clear();
         }
+        public bool Remove(ApplicationStateInfoItem item) => _items.Remove(item);
+        public ApplicationStateInfoItem AppendWarning(int number, string description, params object[] args) => AppendWarning(number, string.Format(description, args));
 
         public void AddRange(IEnumerable<ApplicationStateInfoItem> items)
         {

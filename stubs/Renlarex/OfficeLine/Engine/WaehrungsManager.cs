@@ -1,26 +1,27 @@
-// Stand-in for the Renlarex host: the company's currencies (Renlarex.OfficeLine.Engine.WaehrungsManager;
-// Waehrung is one currency). The own currency is the company property 59100 (default EUR).
+// Stand-in for the Renlarex host: the company's currencies (Renlarex.OfficeLine.Engine.WaehrungsManager). The own currency is
+// the company's (ELBELORMandanten.Waehrung, default EUR); every currency has 2 decimals and rate 1.
 using System;
 
 namespace Renlarex.OfficeLine.Engine
 {
     public class WaehrungsManager
     {
-        internal const int PropertyEigenwaehrung = 59100;
-        private readonly Mandant _mandant;
+        private readonly Mandant _man;
 
-        public WaehrungsManager(Mandant mandant) { _mandant = mandant; }
+        public WaehrungsManager(Mandant man) { _man = man; }
 
-        public Waehrung GetEigenwaehrung(short jahr)
+        private string Eigen()
         {
-            var wkz = _mandant.PropertyManager.GetStringValue(PropertyEigenwaehrung);
-            return new Waehrung(string.IsNullOrEmpty(wkz) ? "EUR" : wkz);
+            try
+            {
+                var w = _man.MainDevice.Lookup.GetString("Waehrung", "ELBELORMandanten", "Mandant = " + _man.Id);
+                return string.IsNullOrEmpty(w) ? "EUR" : w;
+            }
+            catch (Exception) { return "EUR"; }
         }
-    }
 
-    public class Waehrung
-    {
-        public Waehrung(string wkz) { Wkz = wkz; }
-        public string Wkz { get; }
+        public Waehrung GetWaehrung(string kennzeichen) => new Waehrung { Kennzeichen = string.IsNullOrEmpty(kennzeichen) ? Eigen() : kennzeichen };
+        public Waehrung GetEigenwaehrung(int periode) => GetWaehrung(Eigen());
+        public bool IsFremdwaehrung(string kennzeichen, int periode) => !string.IsNullOrEmpty(kennzeichen) && !string.Equals(kennzeichen, Eigen(), StringComparison.OrdinalIgnoreCase);
     }
 }

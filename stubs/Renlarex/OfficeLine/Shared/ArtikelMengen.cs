@@ -1,17 +1,21 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Shared.ArtikelMengen: conversion between an article's
 // quantity units.
+using System;
 
 namespace Renlarex.OfficeLine.Shared
 {
     public static class ArtikelMengen
     {
-        /// <summary>To the base unit (isBasisMenge) the quantity is multiplied by the factor, otherwise divided; a
-        /// factor of 0 leaves it as it is. Rounded to the decimals, rundungArt 1 up, 2 down.</summary>
-        public static decimal Transform(decimal menge, decimal umrechnungFaktor, bool isBasisMenge, short nachkommastellen, short rundungArt)
+        /// <summary>
+        /// toBasis True: menge (in the unit) × faktor = base quantity; False: base quantity ÷ faktor = menge in the unit;
+        /// a factor of 0 counts as 1. The result is rounded to nachkommastellen decimals; rundungsart is the host's
+        /// rounding mode (0 = commercial, 1 up, 2 down).
+        /// </summary>
+        public static decimal Transform(decimal menge, decimal faktor, bool toBasis, short nachkommastellen, short rundungsart)
         {
-            if (umrechnungFaktor == 0) return menge;
-            var mg = isBasisMenge ? menge * umrechnungFaktor : menge / umrechnungFaktor;
-            return Mathematic.Round(mg, nachkommastellen, rundungArt);
+            if (faktor == 0) faktor = 1;
+            var value = toBasis ? menge * faktor : menge / faktor;
+            return Mathematic.Round(value, Math.Max((short)0, Math.Min(nachkommastellen, (short)28)), rundungsart);
         }
     }
 }

@@ -58,6 +58,8 @@ namespace Renlarex.OfficeLine.Data.Entities
             }
         }
 
+        public bool Save() => Save(default(EntitySaveOptions));
+
         public virtual bool Save(EntitySaveOptions options)
         {
             if (Device == null) throw new InvalidOperationException(GetType().Name + " was not read or created through the entities of a company.");

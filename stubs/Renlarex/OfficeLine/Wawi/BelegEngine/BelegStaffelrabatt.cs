@@ -1,19 +1,18 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegStaffelrabatt: a scaled discount of a document.
-// Only the members the project reads and writes; they hold what is set.
+// Stand-in for the Renlarex host: a tiered discount line of a document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegStaffelrabatt).
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class BelegStaffelrabatt
     {
-        public BelegStaffelrabatt() { }
-        public BelegStaffelrabatt(Beleg beleg) { Beleg = beleg; }
+        public BelegStaffelrabatt(Beleg parent) { Parent = parent; }
 
-        public Beleg Beleg { get; }
-
-        public decimal RabattProzent { get; set; }
+        public Beleg Parent { get; }
+        public int Handle { get; set; }
         public short Rabattart { get; set; }
         public short Rabattbasis { get; set; }
+        public decimal RabattProzent { get; set; }
         public decimal Rabattwert { get; set; }
-        public int Sortierung { get; set; }
         public decimal StaffelWert { get; set; }
+        public short Sortierung { get; set; }
+        public Beleg Beleg { get; }
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegStuecklisteCollection.
+// Stand-in for the Renlarex host: the parts-list lines of a document position (Renlarex.OfficeLine.Wawi.BelegEngine.BelegStuecklisteCollection).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine

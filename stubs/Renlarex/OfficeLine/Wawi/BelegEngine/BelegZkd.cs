@@ -1,12 +1,14 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegZkd: a payment term (Zahlungskondition) of a document.
-// Only the members the project reads and writes; they hold what is set.
+// Stand-in for the Renlarex host: a payment term line (due date, amount) of a document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegZkd).
+using System;
+
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class BelegZkd
     {
+        public DateTime Faelligkeit { get; set; }
         public decimal Betrag { get; set; }
+        public decimal Skonto { get; set; }
         public short EKAzv { get; set; }
-        public System.DateTime Faelligkeit { get; set; }
         public short Inkassoart { get; set; }
         public bool IstStandard { get; set; }
         public string KreditkartenGenehmigung { get; set; } = string.Empty;

@@ -1,4 +1,4 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegZkdCollection.
+// Stand-in for the Renlarex host: the payment term lines of a document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegZkdCollection).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine

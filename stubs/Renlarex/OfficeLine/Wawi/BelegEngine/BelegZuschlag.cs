@@ -1,30 +1,31 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegZuschlag: a surcharge of a document.
-// Only the members the project reads and writes; they hold what is set.
+// Stand-in for the Renlarex host: a surcharge line of a document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegZuschlag).
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class BelegZuschlag
     {
-        public BelegZuschlag() { }
-        public BelegZuschlag(Beleg beleg) { Beleg = beleg; }
+        public BelegZuschlag(Beleg parent) { Parent = parent; }
 
-        public Beleg Beleg { get; }
-
-        public short Besteuerungsart { get; set; }
-        public string Kontocode { get; set; } = string.Empty;
-        public bool ReverseCharge { get; set; }
-        public string Sachkonto { get; set; } = string.Empty;
-        public int Sortierung { get; set; }
-        public decimal StaffelWert { get; set; }
-        public short SteuerPeriode { get; set; }
-        public decimal Steuerbetrag { get; set; }
-        public short Steuercode { get; set; }
-        public string SteuercodeKennzeichen { get; set; } = string.Empty;
-        public short SteuercodeOld { get; set; }
+        public Beleg Parent { get; }
+        public int Handle { get; set; }
+        public string Zuschlagsart { get; set; }
+        public int VorgangspositionsHandle { get; set; }
+        public string Kontocode { get; set; }
+        public string Sachkonto { get; set; }
         public short Steuerklasse { get; set; }
-        public bool VKGleichgewichtsstatistikBerechnet { get; set; }
-        public bool VKIstSchlussrechnungGleichgewichtsstatistikErfuellt { get; set; }
-        public short Zuschlagsart { get; set; }
+        public int SteuerPeriode { get; set; }
+        public short Besteuerungsart { get; set; }
+        public bool ReverseCharge { get; set; }
+        public short SteuercodeKennzeichen { get; set; }
+        public short Steuercode { get; set; }
+        public short SteuercodeOld { get; set; }
+        public short Sortierung { get; set; }
         public decimal Zuschlagsbetrag { get; set; }
         public decimal ZuschlagsbetragIntern { get; set; }
+        public bool IstSkontierfaehig { get; set; }
+        public decimal VKGleichgewichtsstatistikBerechnet { get; set; }
+        public bool VKIstSchlussrechnungGleichgewichtsstatistikErfuellt { get; set; }
+        public Beleg Beleg { get; }
+        public decimal StaffelWert { get; set; }
+        public decimal Steuerbetrag { get; set; }
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.BelegEngine.BelegZuschlagCollection.
+// Stand-in for the Renlarex host: the surcharge lines of a document (Renlarex.OfficeLine.Wawi.BelegEngine.BelegZuschlagCollection).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine

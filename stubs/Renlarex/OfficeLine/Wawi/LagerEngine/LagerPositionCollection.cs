@@ -30,5 +30,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             _keys.Remove(key);
             Remove(item);
         }
+
+        /// <summary>Removes every line the predicate matches.</summary>
+        public void Remove(System.Predicate<LagerPosition> match) => RemoveAll(match);
     }
 }

@@ -1,11 +1,5 @@
-// Stand-in for the Renlarex host: the types of disposition entries (Renlarex.OfficeLine.Wawi.Tools.DispositionsTyp).
-using System;
-using System.Collections.Generic;
-
+// Stand-in for the Renlarex host: the kind of a disposition line (Renlarex.OfficeLine.Wawi.Tools.DispositionsTyp).
 namespace Renlarex.OfficeLine.Wawi.Tools
 {
-    public enum DispositionsTyp
-    {
-        Fertigungsauftrag = 80
-    }
+    public enum DispositionsTyp { Reservierung = 1, Bestelldisposition = 2, Fertigungsauftrag = 80 }
 }

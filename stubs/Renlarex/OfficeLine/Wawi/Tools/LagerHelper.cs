@@ -7,10 +7,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
 {
     public static class LagerHelper
     {
-        /// <summary>The short name of a bin (ELBELORLagerplaetze.Kurzbezeichnung); "*" for bin 0 or an unknown bin.</summary>
-        public static string GetLagerkennung(Mandant mandant, int platzHandle)
+        /// <summary>The short name of bin <paramref name="platzId"/> (ELBELORLagerplaetze.Kurzbezeichnung, what the callers
+        /// put into LagerPosition.Kurzbezeichnung); "*" for bin 0 or an unknown bin.</summary>
+        public static string GetLagerkennung(Mandant man, int platzId)
         {
-            var name = mandant.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + mandant.Id + " AND PlatzID = " + platzHandle, string.Empty);
+            var name = man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + man.Id + " AND PlatzID = " + platzId, string.Empty);
             return string.IsNullOrEmpty(name) ? "*" : name;
         }
     }

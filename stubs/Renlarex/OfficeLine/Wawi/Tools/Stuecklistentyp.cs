@@ -7,6 +7,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Keine = 0,
         Handelstückliste = 1,
         Handel = Handelstückliste,
-        Makrostückliste = 2
+        Makrostückliste = 2,
+        Handelsstueckliste = Handelstückliste,
+        OptionalZwangsweise = 4,
+        StRzGeliefert = 5,
+        StRzDynGeliefert = 6
     }
 }

@@ -4,6 +4,7 @@ namespace Renlarex.Shared.RealTimeData.Common
     public enum ValidationRule
     {
         Stateless = 0,
-        Stateful = 1
+        Stateful = 1,
+        GARRITIX = 2
     }
 }

@@ -1,6 +1,7 @@
-// Stand-in for the Renlarex host: functions of the stock engine (Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.BasicFunctions).
-// A VB module (StandardModule): VB code reaches its members through the namespace as well
-// (Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.CopyValuesLagerPosition, as 011 calls it).
+// Stand-in for the Renlarex host: helpers of the stock engine (Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.BasicFunctions).
+// A namespace holding a standard module of the same name, as the callers use it: VB files import the namespace next to
+// Renlarex.OfficeLine.Pps.Tool (whose BasicFunctions they mean) and name the members as
+// Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.CopyValuesLagerPosition (module members); C# imports the namespace.
 using System;
 using Microsoft.VisualBasic.CompilerServices;
 using Renlarex.OfficeLine.Engine;
@@ -10,10 +11,15 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions
     [StandardModule]
     public static class BasicFunctions
     {
-        /// <summary>Dates the central stock movement log of a job. The stand-in keeps no movement log besides the
-        /// bookings themselves (ELBELORLagerplatzbuchungen), so there is nothing to date.</summary>
-        public static void UpdateDatumLagerBewegungsProtokoll(Mandant mandant, int jobHandle, DateTime datum)
+        /// <summary>Appends a copy of every stock place line of <paramref name="source"/> to <paramref name="target"/>.</summary>
+        public static void CopyValuesCollectionLagerplatz(LagerPositionCollection source, LagerPositionCollection target)
         {
+            foreach (var l in source)
+            {
+                var copy = new LagerPosition();
+                CopyValuesLagerPosition(l, copy);
+                target.Add(copy);
+            }
         }
 
         /// <summary>Copies bin, quantities, text, batches and serial numbers (as new entries) from one position to another.</summary>
@@ -28,6 +34,12 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions
             if (source.ChargenCollection != null) foreach (var c in source.ChargenCollection) target.ChargenCollection.Add(c.Clone());
             target.SeriennummernEintraege = new SeriennummernEintragCollection();
             if (source.SeriennummernEintraege != null) foreach (var s in source.SeriennummernEintraege) target.SeriennummernEintraege.Add(s.Clone());
+        }
+    
+        /// <summary>Dates the central stock movement log of a job. The stand-in keeps no movement log besides the
+        /// bookings themselves (ELBELORLagerplatzbuchungen), so there is nothing to date.</summary>
+        public static void UpdateDatumLagerBewegungsProtokoll(Mandant mandant, int jobHandle, DateTime datum)
+        {
         }
     }
 }

@@ -1,15 +1,15 @@
-// Stand-in for the Renlarex host: the company settings valid for all users, by name, read through the
-// PropertyManager (ELBELORMandanten, Eigenschaft = the ids below, numbered by the stand-in; a missing row gives the
-// default) (Renlarex.Core.Tools.PropertiesAllUsers).
+// Stand-in for the Renlarex host: the company settings that hold for every user (Renlarex.Core.Tools.MandantProperties,
+// PropertyManager.PropertiesAllUsers), by name, read by their property id like PropertyManager.GetValue (KHKMandanten;
+// ids 59001.. numbered by the stand-in; a missing row gives the default).
 using System;
 
 namespace Renlarex.Core.Tools
 {
-    public class PropertiesAllUsers
+    public class MandantProperties
     {
         private readonly PropertyManager _manager;
 
-        public PropertiesAllUsers(PropertyManager manager) { _manager = manager; }
+        public MandantProperties(PropertyManager manager) { _manager = manager; }
 
         public const int IdAuftragsbearbeitungSequentielleSpeicherung = 59001;
         public const int IdLagerwirtschaftAuslagerungsmethode = 59002;
@@ -50,6 +50,12 @@ namespace Renlarex.Core.Tools
         public short GetPpsTeilfertigmeldungKostenberechnungsArt() => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, 0);
         public short GetPpsTeilfertigmeldungKostenberechnungsArt(short defaultValue) => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, defaultValue);
         public short GetPpsRueckmeldungenRuestzeiten(short defaultValue) => Get(IdPpsRueckmeldungenRuestzeiten, defaultValue);
+
+        /// <summary>Hand-over of invoices to accounting (property 1010).</summary>
+        public short SchnittstelleRechnungswesenRechnungsuebergabe => _manager.GetShortValue(1010);
+
+        /// <summary>Header/footer texts in process handling (property 40040).</summary>
+        public short VorgangsbearbeitungKopfFusstexte => _manager.GetShortValue(40040);
 
         public bool GetBoolean(int id, bool defaultValue)
         {
