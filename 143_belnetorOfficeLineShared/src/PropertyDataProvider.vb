@@ -61,6 +61,28 @@ Friend Class PropertyDataProvider
 
     End Function
 
+    ''' <summary>
+    ''' Writes the item's value and name to its abaEigenschaften row; a row that does not exist yet is added.
+    ''' </summary>
+    Public Shared Sub UpdateProperty(ByVal man As Mandant, ByVal item As PropertyItem)
+
+        Dim bereich As String = If(String.IsNullOrEmpty(item.Bereich), "*", item.Bereich)
+        For Each sql As String In {"UPDATE abaEigenschaften SET Wert = @Wert, Bezeichnung = @Bezeichnung, Datentyp = @Datentyp, Cache = @Cache WHERE Mandant = @Mandant AND Typ = @Typ AND Eigenschaft = @Eigenschaft AND Bereich = @Bereich",
+                                   "INSERT INTO abaEigenschaften (Mandant, Typ, Eigenschaft, Bereich, Bezeichnung, Wert, Datentyp, Cache) VALUES (@Mandant, @Typ, @Eigenschaft, @Bereich, @Bezeichnung, @Wert, @Datentyp, @Cache)"}
+            Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sql)
+            cmd.AppendInParameter("Mandant", GetType(Int16), CType(man, MandantBase).Id)
+            cmd.AppendInParameter("Typ", GetType(Int16), CShort(item.Typ))
+            cmd.AppendInParameter("Eigenschaft", GetType(Int32), item.Eigenschaft)
+            cmd.AppendInParameter("Bereich", GetType(String), bereich)
+            cmd.AppendInParameter("Bezeichnung", GetType(String), item.Bezeichnung)
+            cmd.AppendInParameter("Wert", GetType(String), ConversionHelper.ToString(item.Wert))
+            cmd.AppendInParameter("Datentyp", GetType(Int16), CShort(item.DatenTyp))
+            cmd.AppendInParameter("Cache", GetType(Int16), If(item.Cache, -1S, 0S))
+            If cmd.ExecuteNonQuery() > 0 Then Exit For
+        Next
+
+    End Sub
+
 #End Region
 
 End Class

@@ -7,7 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class BelegStueckliste
     {
-        public BelegStueckliste Parent { get; set; }
+        /// <summary>The document position the parts list belongs to.</summary>
+        public BelegPosition Parent { get; set; }
         public int Handle { get; set; }
         public int BelegHandle { get; set; }
         public int VorgangspositionStuecklisteHandle { get; set; }

@@ -1,0 +1,35 @@
+' The add-on's enumerations under belnetor.OfficeLine.Integration.abaEnum, which 012, 015, 019, 129, 140, 143 and 147
+' name and no folder defines. The print mode (property 40029) is known under the names of several versions: names of
+' one value mean the same split between the print add-in and the report engine.
+Public Class abaEnum
+
+    ''' <summary>How reports are printed (property 40039: -1 = Excel).</summary>
+    Public Enum DruckModusBerichte
+        Standard = 0
+        Excel = 1
+        Designer = 2
+    End Enum
+
+    ''' <summary>Which documents the print add-in prints (property 40029); the report engine prints the others.</summary>
+    Public Enum DruckModusAbf
+        ''' <summary>The add-in prints nothing; the report engine prints all.</summary>
+        PrintOff = 0
+        MitOhneSage100 = PrintOff
+        ReportEngine_All = PrintOff
+        ''' <summary>The add-in prints purchase documents (4100).</summary>
+        PrintRv = 1
+        Sage100 = PrintRv
+        ReportEngine_VK = PrintRv
+        ''' <summary>The add-in prints sales documents (4000).</summary>
+        PrintRvb = 2
+        Ohne = PrintRvb
+        ReportEngine_EK = PrintRvb
+        ''' <summary>The add-in prints both.</summary>
+        PrintBoth = 3
+        MitSage100 = PrintBoth
+        ReportEngine_KD = PrintBoth
+        ''' <summary>The report engine decides.</summary>
+        Auto = 4
+    End Enum
+
+End Class
