@@ -340,7 +340,7 @@ namespace belnetor.Sage100.Integration.Rahmenvertrag
                             continue;
 
                         // calculate the amount of open order positions for the current rv position
-                        decimal rvAmount = (pos.Menge ?? 0) * (rv.UmrechnungsfaktorVKEK ?? 1) * (rv.UmrechnungsfaktorVPVKEK ?? 1) - pos.VorgangPositions.Sum(v => v.GGGeliefert ?? 0);
+                        decimal rvAmount = (pos.Menge ?? 0) * rv.UmrechnungsfaktorVKEK * rv.UmrechnungsfaktorVPVKEK - pos.VorgangPositions.Sum(v => v.GGGeliefert ?? 0);
 
                         // check it the order pos amount of that rv pos is sufficient for the amount requested
                         if (rvAmount >= mengeBasisRequired)

@@ -13,5 +13,6 @@ namespace Renlarex.OfficeLine.Engine
         public decimal Round(decimal value) => Math.Round(value, Nachkommastellen, MidpointRounding.AwayFromZero);
         public bool IsFloating(int periode, Waehrung eigenwaehrung) => Floating && eigenwaehrung?.Kennzeichen != Kennzeichen;
         public decimal GetRate(short mandant, int periode) => Kurs;
+        public decimal GetRate(short mandant, int periode, WaehrungskursTyp typ) => Kurs;
     }
 }

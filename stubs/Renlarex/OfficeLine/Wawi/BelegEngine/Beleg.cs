@@ -295,6 +295,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 foreach (var p in Positionen)
                 {
                     if (p.Handle == 0) p.Handle = dev.GetTan(PositionTable, Mandant.Id);
+                    p.BelegHandle = Handle;
                     Command("INSERT INTO " + PositionTable + " (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, VorPosID, ReferenzBelPosID, Liefertermin) "
                             + "VALUES (@man, @id, @pos, @nr, @typ, @art, @ausp, @bez, @me, @menge, @mengeb, @ep, @gp, @vorpos, @ref, @lt)",
                         "man", Mandant.Id, "id", Handle, "pos", p.Handle, "nr", p.Positionsnummer, "typ", (int)p.Positionstyp, "art", p.Artikelnummer, "ausp", p.AuspraegungsHandle,
@@ -375,6 +376,35 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             }
             Renumber();
         }
+
+        /// <summary>A new document of type <paramref name="belegKennzeichen"/> with date and fiscal year.</summary>
+        public void Initialize(string belegKennzeichen, DateTime belegdatum, short belegjahr)
+        {
+            Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, belegKennzeichen);
+            Belegdatum = belegdatum;
+            Belegjahr = belegjahr;
+            Periode = belegdatum.Year * 1000 + belegdatum.Month;
+        }
+
+        /// <summary>Sets the account (ELBELORKontokorrent); false with an error when it does not exist.</summary>
+        public bool SetKonto(string konto, bool mitRefresh)
+        {
+            var where = "Mandant = " + Mandant.Id + " AND Kto = '" + (konto ?? string.Empty).Replace("'", "''") + "'";
+            if (Mandant.MainDevice.Lookup.RowCount("*", "ELBELORKontokorrent", where) == 0)
+            {
+                Errors.AppendError(25020, "Konto '" + konto + "' nicht gefunden.");
+                return false;
+            }
+            A0Konto = konto;
+            VKRechnungsempfaenger = konto;
+            A0Matchcode = Mandant.MainDevice.Lookup.GetString("Matchcode", "ELBELORKontokorrent", where) ?? string.Empty;
+            return true;
+        }
+
+        /// <summary>Obligatory surcharges, graduated discounts and standard texts of the account: the stand-in keeps none.</summary>
+        public void ReadObligatorischeZuschlaege() { }
+        public void ReadObligatorischeStaffelrabatte() { }
+        public void ReadStandardTexte(bool mitPositionen) { }
 
         public void TransformFromAnzahlungsrechnung() { }
         public void ErmittleProjektAndStornoFlags() { }

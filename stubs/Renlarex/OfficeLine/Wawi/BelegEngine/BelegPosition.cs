@@ -20,6 +20,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegPosition(Beleg parent)
         {
             Parent = parent;
+            if (parent != null) Erfassungsart = parent.Erfassungsart;
         }
 
         public Beleg Parent { get; internal set; }
@@ -82,18 +83,24 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
 
-        /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).</summary>
-        public void SetArtikel(string artikelnummer, int auspraegungsHandle)
+        /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).
+        /// False (with an error on the document) when the article does not exist.</summary>
+        public bool SetArtikel(string artikelnummer, int auspraegungsHandle)
         {
             Artikelnummer = artikelnummer;
             AuspraegungsHandle = auspraegungsHandle;
             var man = Parent?.Mandant;
-            if (man == null) return;
+            if (man == null) return true;
             var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + (artikelnummer ?? string.Empty).Replace("'", "''") + "'";
-            if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0) return;
+            if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0)
+            {
+                Parent.Errors.AppendError(25020, "Artikel '" + artikelnummer + "' nicht gefunden.");
+                return false;
+            }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
             BasisMengeneinheit = man.MainDevice.Lookup.GetString("Basismengeneinheit", "ELBELORArtikel", where);
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = BasisMengeneinheit;
+            return true;
         }
 
         private decimal Faktor()
@@ -162,5 +169,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int Preisquotient { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal VKRoherloes { get; set; }
+        public decimal Rabatt { get; set; }
+        /// <summary>Id of the framework contract the position is bound to (0: none).</summary>
+        public int RahmenvertragsHandle { get; set; }
     }
 }

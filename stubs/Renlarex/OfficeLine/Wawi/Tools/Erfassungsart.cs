@@ -8,5 +8,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VK = Verkauf,
         EK = Einkauf,
         Bestellung = Einkauf,
+        KHKVK = Verkauf,
+        KHKEK = Einkauf,
+        // Framework-contract confirmations (036) are documents of the sales/purchase tables.
+        RahmenauftragsbestaetigungVK = Verkauf,
+        RahmenauftragsbestaetigungEK = Einkauf,
     }
 }

@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = 1,
         Artikelposition = Artikel,
         Textinformation = 2,
+        Text = Textinformation,
+        Zusatztext = Textinformation,
         Kommentar = 3,
         Dienstleistung = 4,
         Artikelkalkulation = 5,
