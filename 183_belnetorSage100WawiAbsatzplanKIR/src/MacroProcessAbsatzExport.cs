@@ -1,4 +1,4 @@
-using belnetor.AbsatzplanKI.abaEnum;
+using static belnetor.AbsatzplanKI.abaEnum;
 using belnetor.AbsatzplanKI.Entities;
 using belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic;
 using Renlarex.Core.Tools;
@@ -71,7 +71,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.RealTimeData.MacroProcesses
 
                         switch (exportFilterModus)
                         {
-                            case AbsatzplanExportFilterModus.Grid:
+                            case AbsatzplanExportFilterModus.Auswahl:
 
                                 // In Grid mode the selected article comes from the selected row of
                                 // the list, not from a range.
@@ -79,7 +79,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.RealTimeData.MacroProcesses
 
                                 break;
 
-                            case AbsatzplanExportFilterModus.Bereich:
+                            case AbsatzplanExportFilterModus.Filter:
 
                                 filter.ArtikelnummerVon = ConversionHelper.ToString(parameters.TryGetItem("_ArtikelnummerVon").Value);
                                 filter.ArtikelnummerBis = ConversionHelper.ToString(parameters.TryGetItem("_ArtikelnummerBis").Value);

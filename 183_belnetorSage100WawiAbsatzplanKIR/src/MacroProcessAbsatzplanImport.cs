@@ -1,4 +1,4 @@
-using belnetor.AbsatzplanKI.abaEnum;
+using static belnetor.AbsatzplanKI.abaEnum;
 using belnetor.AbsatzplanKI.Entities;
 using belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic;
 using Renlarex.Core.Data;

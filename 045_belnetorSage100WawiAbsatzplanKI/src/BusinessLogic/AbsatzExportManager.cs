@@ -12,7 +12,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.Shared.RealTimeData.Common;
 using belnetor.AbsatzplanKI.Entities;
 using belnetor.AbsatzplanKI.Data;
-using belnetor.AbsatzplanKI.abaEnum;
+using static belnetor.AbsatzplanKI.abaEnum;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.AbsatzplanKI.BlobStorage;
@@ -228,12 +228,12 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
             {
                 // LagerEK reads stock movements; every other mode reads sales and passes the mode
                 // on to the query.
-                if(umsatzExportModus == AbsatzplanUmsatzExportModus.LagerEK)
+                if(umsatzExportModus == AbsatzplanUmsatzExportModus.LagerUmsatz)
                     _historieWoche = HistorieData.GetLagerUmsatzWoche(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, filter, exportFilterMode, _connId).ToList();
                 else
                     _historieWoche = HistorieData.GetVKUmsatzWoche(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, filter, exportFilterMode, umsatzExportModus, _connId).ToList();
 
-                if (umsatzExportModus == AbsatzplanUmsatzExportModus.LagerEK)
+                if (umsatzExportModus == AbsatzplanUmsatzExportModus.LagerUmsatz)
                     _historieMonat = HistorieData.GetLagerUmsatzMonat(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, filter, exportFilterMode, _connId).ToList();
                 else
                     _historieMonat = HistorieData.GetVKUmsatzMonat(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, filter, exportFilterMode, umsatzExportModus, _connId).ToList();

@@ -10,7 +10,7 @@ using Renlarex.OfficeLine.Wawi.Absatzplanung;
 using Renlarex.OfficeLine.Shared;
 
 using belnetor.AbsatzplanKI;
-using belnetor.AbsatzplanKI.abaEnum;
+using static belnetor.AbsatzplanKI.abaEnum;
 using belnetor.AbsatzplanKI.Data;
 using belnetor.AbsatzplanKI.Entities;
 using belnetor.Sage100.Integration.Logging;
@@ -52,7 +52,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 				IEnumerable<string> plannummern= AbsatzplanData.GetOperativPlan(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, (short)_tabsatzplanImportItem.Planart);
 				switch ((AbsatzplanImportModus)_tabsatzplanImportItem.ImportModus)
 				{
-					case AbsatzplanImportModus.ImportInOperativenAbsatzplan:
+					case AbsatzplanImportModus.PlanErweitern:
 						// Exactly one operative plan makes the mode switch to extending that plan,
 						// so later steps never see the ImportInOperativenAbsatzplan mode in this
 						// case. With zero or several plans, the item is reset and an error is
@@ -62,7 +62,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 							_tabsatzplanImportItem.Plannummer= plannummern.FirstOrDefault();
 							// The mode is rewritten so Validate and PrepareKopf treat this as a
 							// normal extension of the plan number just set.
-							_tabsatzplanImportItem.ImportModus = AbsatzplanImportModus.AbsatzplanErweitern;
+							_tabsatzplanImportItem.ImportModus = AbsatzplanImportModus.PlanErweiternAuswahl;
 							FillAbsatzplanImportItem();
 						}
 						else if (plannummern.Count() > 1)
@@ -76,7 +76,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 							Errors.AppendError(25020, "Auswahl 'Import-Modus' nicht möglich! Es existiert keiner operativer Absatzplan!");
 						}
 						break;
-					case AbsatzplanImportModus.AbsatzplanErweitern:
+					case AbsatzplanImportModus.PlanErweiternAuswahl:
 						FillAbsatzplanImportItemDefault();
 						// The user's selection becomes the plan number, and the plan is only read
 						// when that number is not blank. Otherwise the item keeps its defaults.
@@ -84,7 +84,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 						if (!String.IsNullOrWhiteSpace(_tabsatzplanImportItem.Plannummer))
 							FillAbsatzplanImportItem();
 						break;
-					case AbsatzplanImportModus.NeuenAbsatzplanAnlegen:
+					case AbsatzplanImportModus.PlanAnlage:
 						FillAbsatzplanImportItemDefault();
 						break;
 				}
@@ -153,13 +153,13 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 				{
 					// This mode is only left unchanged when Initialize found no single operative
 					// plan, so validation always fails here.
-					case AbsatzplanImportModus.ImportInOperativenAbsatzplan:
+					case AbsatzplanImportModus.PlanErweitern:
 						validateSuccess = false;
 						break;
-					case AbsatzplanImportModus.AbsatzplanErweitern:
+					case AbsatzplanImportModus.PlanErweiternAuswahl:
 						validateSuccess = ValidatePlanErweitern();
 						break;
-					case AbsatzplanImportModus.NeuenAbsatzplanAnlegen:
+					case AbsatzplanImportModus.PlanAnlage:
 						validateSuccess = ValidatePlanAnlegen();
 						break;
 				}
@@ -224,11 +224,11 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 			_tabsatzplanImportItem.Bezeichnung1 = _plan.Bezeichnung1;
 			_tabsatzplanImportItem.Bezeichnung2 = _plan.Bezeichnung2;
 			_tabsatzplanImportItem.Matchcode = _plan.Matchcode;
-			_tabsatzplanImportItem.Planart = _plan.Planart;
+			_tabsatzplanImportItem.Planart = (AbsatzplanPlanarten)_plan.Planart;
 			_tabsatzplanImportItem.Planstart = _plan.PlanungStart;
 			_tabsatzplanImportItem.Planende = _plan.PlanungEnde;
-			_tabsatzplanImportItem.Intervallart = _plan.IntervallArt;
-			_tabsatzplanImportItem.IntervallStartArt = _plan.AbsatzZeitpunkt;
+			_tabsatzplanImportItem.Intervallart = (AbsatzplanIntervallArten)_plan.IntervallArt;
+			_tabsatzplanImportItem.IntervallStartArt = (AbsatzplanIntervallStartArten)_plan.AbsatzZeitpunkt;
 			_tabsatzplanImportItem.Aktiv = _plan.IstAktiv;
 			_tabsatzplanImportItem.ErstelltBenutzer = _plan.BenutzerErstellt;
 			_tabsatzplanImportItem.ErstelltDatum = _plan.DatumErstellt;
@@ -245,11 +245,11 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 			_tabsatzplanImportItem.Bezeichnung1 = String.Empty;
 			_tabsatzplanImportItem.Bezeichnung2 = String.Empty;
 			_tabsatzplanImportItem.Matchcode = String.Empty;
-			_tabsatzplanImportItem.Planart = AbsatzplanPlanarten.Absatzprognose;
+			_tabsatzplanImportItem.Planart = AbsatzplanPlanarten.Temporaer;
 			_tabsatzplanImportItem.Planstart = null;
 			_tabsatzplanImportItem.Planende = null;
 			_tabsatzplanImportItem.Intervallart = AbsatzplanIntervallArten.Monat;
-			_tabsatzplanImportItem.IntervallStartArt = AbsatzplanIntervallStartArten.PeriodenbeginnAbPlanstart;
+			_tabsatzplanImportItem.IntervallStartArt = AbsatzplanIntervallStartArten.Beginn;
 			_tabsatzplanImportItem.Aktiv = true;
 			_tabsatzplanImportItem.ErstelltBenutzer = String.Empty;
 			_tabsatzplanImportItem.ErstelltDatum = null;
@@ -270,7 +270,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 				// This placeholder instance is replaced by CreatePlan in create mode. In extend
 				// mode it is initialized and read for the chosen plan number.
 				_plan = new Plan();
-				if (tabsatzplanItem.ImportModus == AbsatzplanImportModus.NeuenAbsatzplanAnlegen)
+				if (tabsatzplanItem.ImportModus == AbsatzplanImportModus.PlanAnlage)
 				{
 					_plan = CreatePlan(tabsatzplanItem);
 				}
@@ -385,9 +385,9 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 				plan.Matchcode = tabsatzplanItem.Matchcode;
 				plan.Bezeichnung1 = tabsatzplanItem.Bezeichnung1;
 				plan.Bezeichnung2 = tabsatzplanItem.Bezeichnung2;
-				plan.Planart = tabsatzplanItem.Planart;
-				plan.IntervallArt = tabsatzplanItem.Intervallart;
-				plan.AbsatzZeitpunkt = tabsatzplanItem.IntervallStartArt;
+				plan.Planart = (Planarten)tabsatzplanItem.Planart;
+				plan.IntervallArt = (IntervallArten)tabsatzplanItem.Intervallart;
+				plan.AbsatzZeitpunkt = (AbsatzZeitpunkte)tabsatzplanItem.IntervallStartArt;
 				// The nullable dates go through ConversionHelper rather than Value, so a missing
 				// date does not throw at this point.
 				plan.PlanungStart = ConversionHelper.ToDateTime(tabsatzplanItem.Planstart);

@@ -204,7 +204,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
                                 var columnEnum = (abaEnum.AbsatzplanVorhersageColumns)column;
                                 switch (columnEnum)
                                 {
-                                    case abaEnum.AbsatzplanVorhersageColumns.Index: vorhersageSubItem.Id = ConversionHelper.ToInt32(item); break;
+                                    case abaEnum.AbsatzplanVorhersageColumns.ID: vorhersageSubItem.Id = ConversionHelper.ToInt32(item); break;
                                     case abaEnum.AbsatzplanVorhersageColumns.Date: vorhersageSubItem.Date = ConversionHelper.ToDateTime(item); break;
                                     case abaEnum.AbsatzplanVorhersageColumns.Vorhersage:
                                         // Dots are turned into commas before conversion, so the

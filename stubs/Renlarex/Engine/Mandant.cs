@@ -123,8 +123,8 @@ namespace Renlarex.OfficeLine.Engine
         public WaehrungsManager WaehrungsManager => new WaehrungsManager(this);
         public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
-        /// <summary>The name of the company's database (the SQLite file's name without extension).</summary>
-        public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile);
+        /// <summary>The company's data set as the host names it: "database;company" (database = the SQLite file's name without extension).</summary>
+        public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile) + ";" + Id;
         public TranslationService TranslationService { get; } = new TranslationService();
 
         /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>

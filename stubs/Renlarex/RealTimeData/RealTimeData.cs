@@ -98,10 +98,13 @@ namespace Renlarex.Shared.RealTimeData.Common
     }
 
     /// <summary>What the host knows of the call: user, application date and year.</summary>
-    public class RealTimeDataContext
+    public class RealTimeDataContext : Renlarex.Shared.RealTimeData.Common.ApplicationContext
     {
         public RealTimeDataContext(Mandant mandant)
         {
+            Mandant = mandant;
+            // the signed-in user's ticket; the stand-in's token is the user's name
+            Ticket = new Renlarex.Core.Security.TokenAuthenticationTicket(mandant?.Benutzer?.Name, mandant?.Benutzer?.Name);
             CurrentUser = mandant?.Benutzer?.Name;
             ApplicationDate = DateTime.Today;
             ApplicationYear = (short)DateTime.Today.Year;
@@ -130,6 +133,7 @@ namespace Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess
         {
             Mandant = mandant;
             Context = new RealTimeDataContext(mandant);
+            Renlarex.Core.ServerEnvironment.ServiceContext.Current.ApplicationContext = Context;
             cancel = false;
             cancelMessage = null;
             Prepare();

@@ -1,7 +1,7 @@
 // Stand-in for the Renlarex host: ApplicationContext (Renlarex.Shared.RealTimeData.Common).
 namespace Renlarex.Shared.RealTimeData.Common
 {
-    public class ApplicationContext
+    public class ApplicationContext : Renlarex.Core.ServerEnvironment.ApplicationContext
     {
         /// <summary>The caller is an old (non data service) client.</summary>
         public bool IsLegacyClient { get; set; }
