@@ -26,6 +26,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Mandant", "Stapelkennung");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
+            USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
         }
 
         public GenericDevice Adapter { get; }
@@ -46,5 +47,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
+        public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
     }
 }
