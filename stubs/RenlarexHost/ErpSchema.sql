@@ -1826,3 +1826,194 @@ CREATE TABLE USysUserPreferences (
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
 GO
+GO
+-- 036 (framework contracts: contracts, their lines and linked order lines, text blocks, text update of document lines),
+-- 045/183 (sales plans of the planning engine, article groups, sales statistics flags, user mail/description): ERP tables.
+GO
+CREATE TABLE ELBELORRahmenvertrag (
+    Id int NOT NULL,
+    Mandant smallint NOT NULL,
+    Typ varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Kto varchar(255) NULL,
+    Rahmenmenge decimal(19,6) NULL,
+    Rahmenpreis decimal(19,6) NULL,
+    Wkz varchar(255) NULL,
+    Vertragsbeginn datetime NULL,
+    Vertragsende datetime NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    Belegnummer int NULL,
+    Ueberbuchbar smallint NULL,
+    IstBeendet smallint NULL,
+    Erstellt datetime NULL,
+    ErstelltBearbeiter varchar(255) NULL,
+    Geaendert datetime NULL,
+    GeaendertBearbeiter varchar(255) NULL,
+    Beendetdatum datetime NULL,
+    IstAbrufErstellt smallint NULL,
+    BelIdAbruf int NULL,
+    VertragsnummerExtern varchar(255) NULL,
+    Aktiv smallint NULL,
+    MengeneinheitVKEK varchar(255) NULL,
+    VerpackungseinheitVKEK varchar(255) NULL,
+    PreiseinheitVKEK smallint NULL,
+    UmrechnungsfaktorVKEK decimal(19,6) NULL,
+    UmrechnungsfaktorVPVKEK decimal(19,6) NULL,
+    Mindestbestellmenge decimal(19,6) NULL,
+    Wiederbeschaffungszeit smallint NULL,
+    Vorgangsverhalten smallint NULL,
+    Dispoverhalten smallint NULL,
+    Rahmenvertragstext varchar(max) NULL,
+    Dimensionstext varchar(255) NULL,
+    Langtext varchar(max) NULL,
+    Werkschluessel varchar(255) NULL,
+    Abladestelle varchar(255) NULL,
+    VorschauzeitWochen int NULL,
+    ProtokollschwelleProzent decimal(19,6) NULL,
+    NullstellungDatum datetime NULL,
+    Vortragsmenge decimal(19,6) NULL,
+    RahmenvertragstextHTML varchar(max) NULL,
+    RahmenvertragstextRTF varchar(max) NULL,
+    DimensionstextHTML varchar(max) NULL,
+    DimensionstextRTF varchar(max) NULL,
+    LangtextHTML varchar(max) NULL,
+    LangtextRTF varchar(max) NULL,
+    DFUErstellung int NULL,
+    Anlieferintervall int NULL,
+    Abruftag int NULL,
+    StapelId int NULL,
+    Fertigungsfreigabe int NULL,
+    Materialfreigabe int NULL,
+    Verwendungsschluessel varchar(255) NULL,
+    Kontierungssschluessel varchar(255) NULL,
+    BelIdLetzterEingang int NULL,
+    LetzterEingangErfassung datetime NULL,
+    MengeLetzterEingang decimal(19,6) NULL,
+    ZeichenKunde varchar(255) NULL,
+    Eingangsfortschrittszahl decimal(19,6) NULL,
+    BelIdAbrufAlt int NULL,
+    PRIMARY KEY (Mandant, Id)
+)
+GO
+CREATE TABLE ELBELORRahmenvertragPositionen (
+    RavPosId int NOT NULL,
+    Mandant smallint NOT NULL,
+    RahmenId int NULL,
+    PosType smallint NULL,
+    Datum datetime NULL,
+    Menge decimal(19,6) NULL,
+    GGGeplant decimal(19,6) NULL,
+    IstErledigt smallint NULL,
+    Abrufnummer varchar(255) NULL,
+    Norm varchar(255) NULL,
+    Kennzeichen varchar(255) NULL,
+    AnlageArtId smallint NULL,
+    Terminart int NULL,
+    DatumVDA4905 varchar(255) NULL,
+    DatumVDA4905Text varchar(255) NULL,
+    PRIMARY KEY (Mandant, RavPosId)
+)
+GO
+CREATE TABLE ELBELORRahmenvertragPosVorgaenge (
+    Mandant smallint NOT NULL,
+    RavPosId int NOT NULL,
+    VorPosId int NOT NULL,
+    PRIMARY KEY (Mandant, RavPosId, VorPosId)
+)
+GO
+CREATE TABLE ELBELORTextbausteine (
+    Textbaustein varchar(255) NOT NULL,
+    Klasse smallint NOT NULL,
+    Sprache varchar(255) NOT NULL,
+    [Text] varchar(max) NULL,
+    TextHTML varchar(max) NULL,
+    TextRTF varchar(max) NULL,
+    PRIMARY KEY (Textbaustein, Klasse, Sprache)
+)
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Langtext varchar(max) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD LangtextHTML varchar(max) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD LangtextRTF varchar(max) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Langtext varchar(max) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD LangtextHTML varchar(max) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD LangtextRTF varchar(max) NULL
+GO
+-- The ERP lets the code update the texts of its document lines through the KHK* views.
+CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_Aktion smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
+GO
+CREATE TABLE ELBELORArtikelgruppen (
+    Mandant smallint NOT NULL,
+    Hauptartikelgruppe varchar(255) NOT NULL,
+    VaterArtikelgruppe varchar(255) NOT NULL,
+    Artikelgruppe varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Hauptartikelgruppe, VaterArtikelgruppe, Artikelgruppe)
+)
+GO
+CREATE TABLE ELBELORArtikelplanung (
+    Mandant smallint NOT NULL,
+    PlanID int NOT NULL,
+    Plannummer varchar(255) NOT NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Planart smallint NULL,
+    Intervallart smallint NULL,
+    Absatzzeitpunkt smallint NULL,
+    PlanungStart datetime NULL,
+    PlanungEnde datetime NULL,
+    Aktiv smallint NULL,
+    AngelegtVon varchar(255) NULL,
+    AngelegtAm datetime NULL,
+    GeaendertVon varchar(255) NULL,
+    GeaendertAm datetime NULL,
+    PRIMARY KEY (Mandant, PlanID)
+)
+GO
+CREATE TABLE ELBELORArtikelplanungPositionen (
+    Mandant smallint NOT NULL,
+    PlanPosID int NOT NULL,
+    PlanID int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Artikelgruppe varchar(255) NULL,
+    Datum datetime NULL,
+    MengeBasis0 decimal(19,6) NULL,
+    AngelegtVon varchar(255) NULL,
+    AngelegtAm datetime NULL,
+    GeaendertVon varchar(255) NULL,
+    GeaendertAm datetime NULL,
+    PRIMARY KEY (Mandant, PlanPosID)
+)
+GO
+ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
+GO
+ALTER TABLE USysSecurityUser ADD Description varchar(255) NULL

@@ -35,9 +35,9 @@ namespace SqlServerStandIn
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex DeleteWithoutFrom = new Regex(@"(^|;)(\s*)DELETE\s+(?!FROM\b)(\[?\w+\]?)(?=\s+WHERE\b|\s*;|\s*$)", Opt);
-        private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
+        private static readonly Regex CreateTable = new Regex(@"^\s*(?:CREATE|ALTER)\s+TABLE\b", Opt); // column types of CREATE TABLE and ALTER TABLE … ADD
         private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
-        private static readonly Regex CharType = new Regex(@"\b(N?VARCHAR|N?CHAR|N?TEXT)\b(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt);
+        private static readonly Regex CharType = new Regex(@"(?<!\[)\b(N?VARCHAR|N?CHAR|N?TEXT)\b(?!\])(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt); // not a [bracketed] column name such as [Text]
         private static readonly Regex Clustered = new Regex(@"\b(?:NON)?CLUSTERED\b", Opt);
         private static readonly Regex OnPrimary = new Regex(@"\b(?:ON|TEXTIMAGE_ON)\s+\[?PRIMARY\]?", Opt);
 
