@@ -29,7 +29,11 @@ namespace SqlServerStandIn
             c.CreateFunction("YEAR", (object a) => IsNull(a) ? null : (object)ToDate(a).Year, true);
             c.CreateFunction("MONTH", (object a) => IsNull(a) ? null : (object)ToDate(a).Month, true);
             c.CreateFunction("DAY", (object a) => IsNull(a) ? null : (object)ToDate(a).Day, true);
+            // RIGHT(text, n): the translator calls it TSQL_RIGHT, RIGHT being a join word in SQLite
+            c.CreateFunction("TSQL_RIGHT", (object a, long n) => IsNull(a) ? null : Right(Convert.ToString(a, CultureInfo.InvariantCulture), n), true);
         }
+
+        private static string Right(string s, long n) => n >= s.Length ? s : s.Substring(s.Length - (int)Math.Max(0, n));
 
         /// <summary>A rowversion value: the counter as 8 bytes, most significant first.</summary>
         public static byte[] RowVersion(long v)
@@ -127,6 +131,7 @@ namespace SqlServerStandIn
                 case 103: return "dd/MM/yyyy";
                 case 104: return "dd.MM.yyyy";
                 case 105: return "dd-MM-yyyy";
+                case 106: return "dd MMM yyyy";
                 case 108: return "HH:mm:ss";
                 case 112: return "yyyyMMdd";
                 case 23: return "yyyy-MM-dd";
@@ -173,7 +178,8 @@ namespace SqlServerStandIn
         {
             if (o is DateTime d) return d;
             if (o is string s) return DateTime.Parse(s, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces);
-            return DateTime.FromOADate(Convert.ToDouble(o, CultureInfo.InvariantCulture));
+            // a number is days since 1900-01-01, as SQL Server converts an int to datetime (DATEDIFF(month, 0, d))
+            return new DateTime(1900, 1, 1).AddDays(Convert.ToDouble(o, CultureInfo.InvariantCulture));
         }
 
         private static DateTime DateAdd(string part, long n, DateTime d)

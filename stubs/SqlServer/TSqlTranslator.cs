@@ -33,6 +33,9 @@ namespace SqlServerStandIn
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
+        private static readonly Regex RightCall = new Regex(@"\bRIGHT\s*\(", Opt);
+        // datetime minus days as the last argument of DATEDIFF: DATEDIFF(WEEK, 0, MIN(d)-1) (SQLite would subtract from the text)
+        private static readonly Regex DateDiffMinusDays = new Regex(@"(\bDATEDIFF\s*\(\s*\w+\s*,\s*[^,()]+,\s*)((?:MIN|MAX)\s*\(\s*[\w.\[\]]+\s*\)|[\w.\[\]]+)\s*-\s*(\d+)(?=\s*\))", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex DeleteWithoutFrom = new Regex(@"(^|;)(\s*)DELETE\s+(?!FROM\b)(\[?\w+\]?)(?=\s+WHERE\b|\s*;|\s*$)", Opt);
         private static readonly Regex CreateTable = new Regex(@"^\s*(?:CREATE|ALTER)\s+TABLE\b", Opt); // column types of CREATE TABLE and ALTER TABLE … ADD
@@ -54,12 +57,14 @@ namespace SqlServerStandIn
             code = Dbo.Replace(code, "");
             code = ScopeIdentity.Replace(code, "last_insert_rowid()");
             code = RowCount.Replace(code, "changes()");
+            code = DateDiffMinusDays.Replace(code, "$1DATEADD(day, -$3, $2)");
             code = DatePartFunc.Replace(code, m => m.Groups[1].Value + "('" + m.Groups[2].Value.ToLowerInvariant() + "',");
             code = ConcatAfterLiteral.Replace(code, m => Mark + m.Groups[1].Value + Mark + " ||");
             code = ConcatBeforeLiteral.Replace(code, m => "|| " + Mark + m.Groups[1].Value + Mark);
             code = Truncate.Replace(code, "DELETE FROM");
             code = DeleteWithoutFrom.Replace(code, "$1$2DELETE FROM $3");
             code = IsNull.Replace(code, "IFNULL(");
+            code = RightCall.Replace(code, "TSQL_RIGHT(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
             code = Dbts.Replace(code, "(SELECT DBTS_BLOB(v) FROM __dbts)");

@@ -1,5 +1,21 @@
 -- AbsatzplanKI (AKI-01..03): two articles of group 10/100/1000 with sales over the last months (VK documents of kind
 -- VRE counting for the sales statistics), the user's mail, a calendar and a monthly forecast import for next year.
+DELETE FROM ELBELORArtikelgruppen WHERE Mandant = 1 AND Hauptartikelgruppe = '10'
+GO
+DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('S-100', 'S_200')
+GO
+DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen IN ('VRE', 'VAN')
+GO
+DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID IN (501, 502, 503)
+GO
+DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID IN (501, 502, 503)
+GO
+DELETE FROM abaDisDatum
+GO
+DELETE FROM abaArtikelPlanVorhersagenImport WHERE Mandant = 1 AND ImportId = 1
+GO
+DELETE FROM abaArtikelPlanVorhersagen WHERE Mandant = 1 AND ImportId = 1
+GO
 UPDATE USysSecurityUser SET EMail = 'sa@example.test', Description = 'Systemverwalter' WHERE UserName = 'sa'
 GO
 INSERT INTO ELBELORArtikelgruppen (Mandant, Hauptartikelgruppe, VaterArtikelgruppe, Artikelgruppe, Bezeichnung) VALUES (1, '10', '100', '1000', 'Schrauben')

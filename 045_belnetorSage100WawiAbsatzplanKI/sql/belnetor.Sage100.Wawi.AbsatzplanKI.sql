@@ -1,5 +1,6 @@
--- Own tables of 001 belnetor.AbsatzplanKI (and 003's calendar abaDisDatum that 001's month forecast joins) in their
--- plainest form, the columns the code uses. They belong in 001_…/sql and 003_…/sql; kept here until those folders take them.
+-- belnetor.Sage100.Wawi.AbsatzplanKI: the tables its export, forecast import and sales-plan import read and write through
+-- 001's data classes (article selection of an export, forecast imports and their lines) and the calendar abaDisDatum
+-- (003's) that the monthly forecast joins, in their plainest form: the columns the code uses.
 CREATE TABLE tabaAbsatzplanungKIExport (
     Mandant smallint NOT NULL,
     ConnId int NOT NULL,
