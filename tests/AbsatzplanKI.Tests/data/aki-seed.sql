@@ -60,3 +60,8 @@ INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, Aus
 GO
 INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, RF, XGB, DeepLearning, GAM) VALUES (1, 1, 4, 'X-999', 0, '2027-01-04', 7, 7, 7, 7, 7, 0, 7, 7, 7)
 GO
+-- the seeded import drew number 1 of the import counter
+DELETE FROM USysTan WHERE Name = 'abaArtikelPlanVorhersagenImport' AND Mandant = 1
+GO
+INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('abaArtikelPlanVorhersagenImport', 1, 1)
+GO
