@@ -1067,6 +1067,47 @@ CREATE TABLE ELBELORDispoArtikel (
     PRIMARY KEY (Mandant, BelPosID, Type)
 )
 GO
+CREATE TABLE ELBELORArtikelgruppen (
+    Mandant smallint NOT NULL,
+    Hauptartikelgruppe varchar(255) NOT NULL,
+    VaterArtikelgruppe varchar(255) NOT NULL,
+    Artikelgruppe varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelgruppe)
+)
+GO
+CREATE TABLE ELBELORArtikelplanung (
+    Mandant smallint NOT NULL,
+    PlanID int NOT NULL,
+    Plannummer varchar(255) NULL,
+    Planart smallint NULL,
+    PlanungStart datetime NULL,
+    PlanungEnde datetime NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, PlanID)
+)
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_Aktion smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
+GO
+CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO
 -- 010 (belnetor.Mde)
 CREATE TABLE USysSetup (
     Tree varchar(255) NOT NULL,
@@ -1267,6 +1308,12 @@ ALTER TABLE ELBELORVKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD RabattAbsolut3 smallint NULL
 GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag3 decimal(21,8) NULL
+GO
 ALTER TABLE ELBELORVKBelege ADD Interessent smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD Kommissionierungsfreigabe smallint NULL
@@ -1325,6 +1372,8 @@ ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
 GO
+ALTER TABLE ELBELORVKBelegarten ADD AnzeigeIndex smallint NULL
+GO
 ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD Belegdatum datetime NULL
@@ -1358,6 +1407,12 @@ GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag3 decimal(21,8) NULL
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD Position varchar(255) NULL
 GO
@@ -1410,6 +1465,8 @@ GO
 ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD AnzeigeIndex smallint NULL
 GO
 CREATE TABLE KHKOPHauptsatz (
     Mandant smallint NOT NULL,
@@ -1503,6 +1560,73 @@ CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePosition
 GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
 
+GO
+CREATE TABLE ELBELORBelegnachweise (
+    Mandant smallint NOT NULL,
+    Nummernkreis varchar(255) NOT NULL,
+    Jahr smallint NOT NULL,
+    BelegNummer int NULL,
+    PRIMARY KEY (Mandant, Nummernkreis, Jahr)
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD KtoTyp smallint NULL
+GO
+CREATE TABLE ELBELOREKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenLager AS SELECT * FROM ELBELOREKBelegePositionenLager
+GO
+-- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
+BEGIN
+    UPDATE ELBELORVKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKEKVorgaengePositionen
+BEGIN
+    UPDATE ELBELOREKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelege_Update030 INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Kommissionierungsfreigabe = NEW.Kommissionierungsfreigabe, A0EinmalkundeAdrNr = NEW.A0EinmalkundeAdrNr WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+-- 030: the user-defined fields (USER_*) of document positions and articles the code reads and writes.
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstMengeVPManuell smallint NULL
 GO
 -- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
 -- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
@@ -1826,9 +1950,262 @@ CREATE TABLE USysUserPreferences (
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
 GO
+
+-- 188 RenlarexOfficeLinePpsRueckmeldun (production feedback engine) and its host stand-ins (stock bookings, shift calendar)
+ALTER TABLE ELBELORPpsRueckmeldungen ADD BatchID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Arbeitsplatznummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Mitarbeiternummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Werkzeugnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstEinmalPreis smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstRuesten smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstEnde smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumZeitEnde datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Schwund decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD MengeGut decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD PlatzID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD LagerjobID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD LagerbuchID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Text varchar(4000) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD RueckmeldungIDVerursacher int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Status int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Lieferant varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenBetrieb decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenBetrieb decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenRuestenGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstApKostenBetriebGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenRuestenGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstLoKostenBetriebGes decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstEinzelpreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstGesamtpreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD EinzelpreisManuell decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD WKZ varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Stillstandnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Zusatzkosten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Pause decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstPausenabzug smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Projekt varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstManuell smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Arbeitsplatzanteil decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Lohnanteil decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD Referenz varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD UserErstellt varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD UserGeaendert varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumErstellt datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD DatumGeaendert datetime NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD StatusBatch smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD UnterRmAuto smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD IstVerursacherManuell smallint NULL
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenLager (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    BatchID int NOT NULL,
+    SplitIndex smallint NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(19,6) NULL,
+    MengeLPGebucht decimal(19,6) NULL,
+    LagerbuchungID int NULL,
+    KZBestandBuchen smallint NULL
+)
+GO
+CREATE TABLE ELBELORPpsRueckmeldungenSplit (
+    Mandant smallint NOT NULL,
+    RueckmeldungsID int NOT NULL,
+    BatchID int NOT NULL,
+    SplitIndex smallint NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Menge decimal(19,6) NULL,
+    Einzelpreis decimal(19,6) NULL,
+    LagerJobID int NULL,
+    LagerbuchID int NULL
+)
+GO
+ALTER TABLE ELBELORDispoArtikel ADD BelPosStID int NULL
+GO
+ALTER TABLE ELBELORDispoArtikel ADD Lieferant varchar(255) NULL
+GO
+ALTER TABLE ELBELORDispoArtikel ADD Materialteileart varchar(255) NULL
+GO
+ALTER TABLE ELBELORDispoArtikel ADD Projektnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenChargen ADD BatchID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenChargen ADD SplitIndex smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenChargen ADD PlatzID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenChargen ADD BestandsID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenChargen ADD MengeLPGebucht decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenChargen ADD KZBestandBuchen smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenSerienNr ADD BatchID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenSerienNr ADD SplitIndex smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenSerienNr ADD PlatzID int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenSerienNr ADD BelIDFa int NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenSerienNr ADD Projekt varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungenSerienNr ADD KZBestandBuchen smallint NULL
+GO
+CREATE VIEW KHKppsRueckmeldungen AS SELECT * FROM ELBELORPpsRueckmeldungen
+GO
+CREATE TRIGGER KHKppsRueckmeldungen_Delete INSTEAD OF DELETE ON KHKppsRueckmeldungen BEGIN DELETE FROM ELBELORPpsRueckmeldungen WHERE RueckmeldungID = OLD.RueckmeldungID; END
+GO
+CREATE VIEW KHKppsRueckmeldungenSerienNr AS SELECT * FROM ELBELORPpsRueckmeldungenSerienNr
+GO
+CREATE TRIGGER KHKppsRueckmeldungenSerienNr_Delete INSTEAD OF DELETE ON KHKppsRueckmeldungenSerienNr BEGIN DELETE FROM ELBELORPpsRueckmeldungenSerienNr WHERE Mandant = OLD.Mandant AND RueckmeldungID = OLD.RueckmeldungID AND BatchID = OLD.BatchID AND Seriennummer = OLD.Seriennummer; END
+GO
+CREATE VIEW KHKppsRueckmeldungenChargen AS SELECT * FROM ELBELORPpsRueckmeldungenChargen
+GO
+CREATE TRIGGER KHKppsRueckmeldungenChargen_Delete INSTEAD OF DELETE ON KHKppsRueckmeldungenChargen BEGIN DELETE FROM ELBELORPpsRueckmeldungenChargen WHERE Mandant = OLD.Mandant AND RueckmeldungID = OLD.RueckmeldungID AND BatchID = OLD.BatchID AND ISNULL(Charge, '') = ISNULL(OLD.Charge, ''); END
+GO
+CREATE VIEW KHKPPSFaBelege AS SELECT * FROM ELBELORPpsFaBelege
+GO
+CREATE VIEW KHKPPSFaBelegePositionen AS SELECT * FROM ELBELORPpsFaBelegePositionen
+GO
+CREATE VIEW KHKppsArbeitsplaetze AS SELECT * FROM ELBELORPpsArbeitsplaetze
+GO
+CREATE TABLE ELBELORPpsFaBelegeBedarfVerursacher (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    RueckmeldungID int NULL,
+    BatchID int NULL,
+    Verursachertyp smallint NULL,
+    VerursacherID int NULL,
+    VerursacherSubID int NULL,
+    ReferenzID int NULL,
+    MengeBasis decimal(19,6) NULL,
+    MengeLager decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELORPpsStatArtikel (
+    Mandant smallint NOT NULL,
+    RueckmeldungID int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    Datum datetime NULL,
+    Periode int NULL,
+    Menge decimal(19,6) NULL,
+    Projekt varchar(255) NULL
+)
+GO
+CREATE TABLE ELBELORPpsWerkzeuge (
+    Mandant smallint NOT NULL,
+    Werkzeugnummer varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    KalkulatorischeKosten decimal(19,6) NULL,
+    IstKalkKostenProStueck smallint NULL,
+    StueckzahlProduziert decimal(19,6) NULL,
+    ZeitProduziert decimal(19,6) NULL,
+    ZeitProduziertText varchar(255) NULL,
+    PRIMARY KEY (Mandant, Werkzeugnummer)
+)
+GO
+CREATE TABLE ELBELORPpsRessourcenbelegung (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    BelPosID int NULL,
+    BelAGPosID int NULL,
+    Ressourcetyp varchar(255) NULL,
+    Ressourcenummer varchar(255) NULL,
+    Starttermin datetime NULL,
+    Endtermin datetime NULL
+)
+GO
+ALTER TABLE ELBELORMitarbeiter ADD Pausenabzug smallint NULL
+GO
+ALTER TABLE ELBELORMitarbeiter ADD Schichtplannummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORMitarbeiter ADD KostensatzRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORMitarbeiter ADD KostensatzBetrieb decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD Pausenabzug smallint NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD Schichtplannummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD KostensatzRuesten decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD KostensatzBetrieb decimal(19,6) NULL
+GO
+CREATE TABLE ELBELORPpsSchichtplanTage (
+    Mandant smallint NOT NULL,
+    Schichtplannummer varchar(255) NOT NULL,
+    Datum datetime NOT NULL,
+    Schichtmodell varchar(255) NULL,
+    PRIMARY KEY (Mandant, Schichtplannummer, Datum)
+)
+GO
+CREATE TABLE ELBELORPpsSchichtmodellPausen (
+    Mandant smallint NOT NULL,
+    Schichtmodell varchar(255) NOT NULL,
+    PausenStart varchar(255) NOT NULL,
+    PausenEnde varchar(255) NULL,
+    PRIMARY KEY (Mandant, Schichtmodell, PausenStart)
+)
+GO
+
+-- 001 belnetor.AbsatzplanKI: movement types that count for the sales-plan forecast
+GO
+ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
+GO
 GO
 -- 036 (framework contracts: contracts, their lines and linked order lines, text blocks, text update of document lines),
--- 045/183 (sales plans of the planning engine, article groups, sales statistics flags, user mail/description): ERP tables.
+-- 045/183 (sales plans of the planning engine with their positions, user mail/description): ERP tables.
 GO
 CREATE TABLE ELBELORRahmenvertrag (
     Id int NOT NULL,
@@ -1959,44 +2336,25 @@ BEGIN
     UPDATE ELBELOREKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
 END
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+ALTER TABLE ELBELORArtikelplanung ADD Matchcode varchar(255) NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+ALTER TABLE ELBELORArtikelplanung ADD Bezeichnung1 varchar(255) NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Artikelgruppe varchar(255) NULL
+ALTER TABLE ELBELORArtikelplanung ADD Bezeichnung2 varchar(255) NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD USER_Aktion smallint NULL
+ALTER TABLE ELBELORArtikelplanung ADD Intervallart smallint NULL
 GO
-ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
+ALTER TABLE ELBELORArtikelplanung ADD Absatzzeitpunkt smallint NULL
 GO
-CREATE TABLE ELBELORArtikelgruppen (
-    Mandant smallint NOT NULL,
-    Hauptartikelgruppe varchar(255) NOT NULL,
-    VaterArtikelgruppe varchar(255) NOT NULL,
-    Artikelgruppe varchar(255) NOT NULL,
-    Bezeichnung varchar(255) NULL,
-    PRIMARY KEY (Mandant, Hauptartikelgruppe, VaterArtikelgruppe, Artikelgruppe)
-)
+ALTER TABLE ELBELORArtikelplanung ADD Aktiv smallint NULL
 GO
-CREATE TABLE ELBELORArtikelplanung (
-    Mandant smallint NOT NULL,
-    PlanID int NOT NULL,
-    Plannummer varchar(255) NOT NULL,
-    Matchcode varchar(255) NULL,
-    Bezeichnung1 varchar(255) NULL,
-    Bezeichnung2 varchar(255) NULL,
-    Planart smallint NULL,
-    Intervallart smallint NULL,
-    Absatzzeitpunkt smallint NULL,
-    PlanungStart datetime NULL,
-    PlanungEnde datetime NULL,
-    Aktiv smallint NULL,
-    AngelegtVon varchar(255) NULL,
-    AngelegtAm datetime NULL,
-    GeaendertVon varchar(255) NULL,
-    GeaendertAm datetime NULL,
-    PRIMARY KEY (Mandant, PlanID)
-)
+ALTER TABLE ELBELORArtikelplanung ADD AngelegtVon varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD AngelegtAm datetime NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD GeaendertVon varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD GeaendertAm datetime NULL
 GO
 CREATE TABLE ELBELORArtikelplanungPositionen (
     Mandant smallint NOT NULL,

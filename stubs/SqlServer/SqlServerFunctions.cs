@@ -29,11 +29,11 @@ namespace SqlServerStandIn
             c.CreateFunction("YEAR", (object a) => IsNull(a) ? null : (object)ToDate(a).Year, true);
             c.CreateFunction("MONTH", (object a) => IsNull(a) ? null : (object)ToDate(a).Month, true);
             c.CreateFunction("DAY", (object a) => IsNull(a) ? null : (object)ToDate(a).Day, true);
-            // RIGHT(text, n): the translator calls it TSQL_RIGHT, RIGHT being a join word in SQLite
-            c.CreateFunction("TSQL_RIGHT", (object a, long n) => IsNull(a) ? null : Right(Convert.ToString(a, CultureInfo.InvariantCulture), n), true);
+            c.CreateFunction("TSQL_LEFT", (object a, long n) => IsNull(a) ? null : Convert.ToString(a, CultureInfo.InvariantCulture) is string t ? t.Substring(0, (int)Math.Min(Math.Max(n, 0), t.Length)) : null, true);
+            c.CreateFunction("TSQL_RIGHT", (object a, long n) => IsNull(a) ? null : Convert.ToString(a, CultureInfo.InvariantCulture) is string t ? t.Substring(t.Length - (int)Math.Min(Math.Max(n, 0), t.Length)) : null, true);
+            c.CreateFunction("TSQL_FORMAT", (object a, string format) => IsNull(a) ? null : a is string fs ? (TryDate(fs, out var fd) ? fd.ToString(format, CultureInfo.InvariantCulture) : fs)
+                                                                                    : Convert.ToDecimal(a, CultureInfo.InvariantCulture).ToString(format, CultureInfo.InvariantCulture), true);
         }
-
-        private static string Right(string s, long n) => n >= s.Length ? s : s.Substring(s.Length - (int)Math.Max(0, n));
 
         /// <summary>A rowversion value: the counter as 8 bytes, most significant first.</summary>
         public static byte[] RowVersion(long v)
@@ -178,7 +178,7 @@ namespace SqlServerStandIn
         {
             if (o is DateTime d) return d;
             if (o is string s) return DateTime.Parse(s, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces);
-            // a number is days since 1900-01-01, as SQL Server converts an int to datetime (DATEDIFF(month, 0, d))
+            // a number is days since 1900-01-01, as SQL Server converts it (DATEDIFF(month, 0, d), DATEADD(month, n, 0))
             return new DateTime(1900, 1, 1).AddDays(Convert.ToDouble(o, CultureInfo.InvariantCulture));
         }
 

@@ -9,6 +9,7 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
 using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
+using Mathematic = belnetor.Shared.FromSage.Mathematic;
 
 namespace belnetor.Sage100.Integration.Telrirel.Dispostapel
 {

@@ -13,6 +13,7 @@ namespace Renlarex.Core.MultiUser
         Shared = 2,
         Wait = 3,
         NoWait = 4,
+        UseIt = 5,
         Write = Exclusive,
         LockWait = Wait
     }
@@ -36,6 +37,8 @@ namespace Renlarex.Core.MultiUser
         /// <summary>True when another connection holds the semaphore; LockUser names it.</summary>
         public bool Failed { get; }
         public string LockUser { get; }
+        /// <summary>Who holds the semaphore, as a message for the user.</summary>
+        public string LockDescription => Failed ? Name + " " + Atom + " wird von " + LockUser + " bearbeitet." : string.Empty;
         public bool Disposed { get; private set; }
         internal int _ownerId;
         internal string LockUserName;

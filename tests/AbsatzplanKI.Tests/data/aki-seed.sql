@@ -1,67 +1,84 @@
--- AbsatzplanKI (AKI-01..03): two articles of group 10/100/1000 with sales over the last months (VK documents of kind
--- VRE counting for the sales statistics), the user's mail, a calendar and a monthly forecast import for next year.
-DELETE FROM ELBELORArtikelgruppen WHERE Mandant = 1 AND Hauptartikelgruppe = '10'
+-- Seed data for the sales-plan forecast jobs (001): two articles in one group, invoiced sales over three months of 2026
+-- (one position a promotion), a delivery note that counts for no turnover, the export selection of workstation 7,
+-- the planning calendar, a weekly and a monthly forecast import and an operative sales plan.
+DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('K-100', 'K-200', 'K-900')
 GO
-DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('S-100', 'S_200')
+DELETE FROM ELBELORArtikelgruppen WHERE Mandant = 1
 GO
-DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen IN ('VRE', 'VAN')
+DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen IN ('VFR', 'VLS')
 GO
-DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID IN (501, 502, 503)
+DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID BETWEEN 9001 AND 9010
 GO
-DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID IN (501, 502, 503)
+DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelPosID BETWEEN 9101 AND 9120
+GO
+DELETE FROM ELBELORVariantenAnzeigeTexte WHERE Mandant = 1 AND AuspraegungID = 0
+GO
+DELETE FROM tabaAbsatzplanungKIExport WHERE Mandant = 1
 GO
 DELETE FROM abaDisDatum
 GO
-DELETE FROM abaArtikelPlanVorhersagenImport WHERE Mandant = 1 AND ImportId = 1
+DELETE FROM abaArtikelPlanVorhersagenImport WHERE Mandant = 1
 GO
-DELETE FROM abaArtikelPlanVorhersagen WHERE Mandant = 1 AND ImportId = 1
+DELETE FROM abaArtikelPlanVorhersagen WHERE Mandant = 1
 GO
-UPDATE USysSecurityUser SET EMail = 'sa@example.test', Description = 'Systemverwalter' WHERE UserName = 'sa'
+DELETE FROM ELBELORArtikelplanung WHERE Mandant = 1
 GO
-INSERT INTO ELBELORArtikelgruppen (Mandant, Hauptartikelgruppe, VaterArtikelgruppe, Artikelgruppe, Bezeichnung) VALUES (1, '10', '100', '1000', 'Schrauben')
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Lagerfuehrung, Aktiv) VALUES
+ (1, 'K-100', 'Kaffee 500 g; gemahlen', 'LEB', 'GET', 'KAF', -1, -1),
+ (1, 'K-200', 'Tee 100 g', 'LEB', 'GET', 'KAF', -1, -1),
+ (1, 'K-900', 'Rohkaffee gruen', 'LEB', 'GET', 'KAF', -1, -1)
 GO
-INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Artikelgruppe, Hauptartikelgruppe, Vaterartikelgruppe, Basismengeneinheit, Lagerfuehrung, Aktiv) VALUES ('S-100', 1, 'Schraube M6', 'SCHRAUBE M6', '1000', '10', '100', 'Stk', -1, -1)
+INSERT INTO ELBELORArtikelgruppen (Mandant, Hauptartikelgruppe, VaterArtikelgruppe, Artikelgruppe, Bezeichnung) VALUES (1, 'LEB', 'GET', 'KAF', 'Kaffee und Tee')
 GO
-INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Artikelgruppe, Hauptartikelgruppe, Vaterartikelgruppe, Basismengeneinheit, Lagerfuehrung, Aktiv) VALUES ('S_200', 1, 'Schraube M8', 'SCHRAUBE; M8', '1000', '10', '100', 'Stk', -1, -1)
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, StatistikWirkungUmsatz) VALUES ('VFR', 1), ('VLS', 0)
 GO
-INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, StatistikWirkungUmsatz) VALUES ('VRE', 'Rechnung', 1)
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen) VALUES (1, 9001, 'VFR'), (1, 9002, 'VFR'), (1, 9003, 'VFR'), (1, 9004, 'VLS')
 GO
-INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, StatistikWirkungUmsatz) VALUES ('VAN', 'Angebot', 0)
+INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe,
+                                       MengeBasis, Liefertermin, USER_Aktion) VALUES
+ (1, 9001, 9101, 'K-100', 0, 'LEB', 'GET', 'KAF', 10, '2026-09-03', 0),
+ (1, 9001, 9102, 'K-100', 0, 'LEB', 'GET', 'KAF', 5, '2026-09-17', -1),
+ (1, 9002, 9103, 'K-100', 0, 'LEB', 'GET', 'KAF', 12, '2026-10-08', 0),
+ (1, 9002, 9104, 'K-200', 0, 'LEB', 'GET', 'KAF', 4, '2026-10-09', 0),
+ (1, 9003, 9105, 'K-200', 0, 'LEB', 'GET', 'KAF', 6, '2026-11-12', NULL),
+ (1, 9004, 9106, 'K-100', 0, 'LEB', 'GET', 'KAF', 99, '2026-11-12', 0)
 GO
-INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, A0Empfaenger) VALUES (1, 501, 'VRE', 9001, '2026-09-10', 'D10000')
+INSERT INTO ELBELORVariantenAnzeigeTexte (Mandant, AuspraegungID, AuspraegungText) VALUES (1, 0, 'ohne Variante')
 GO
-INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, A0Empfaenger) VALUES (1, 502, 'VRE', 9002, '2026-10-14', 'D10000')
+INSERT INTO tabaAbsatzplanungKIExport (Mandant, ConnId, Artikelnummer, AuspraegungId) VALUES (1, 7, 'K-200', 0)
 GO
-INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, A0Empfaenger) VALUES (1, 503, 'VAN', 9003, '2026-11-03', 'D10000')
+INSERT INTO abaDisDatum (Datum, Monat, Week, Tagesnummer) VALUES
+ ('2027-01-04', 2027001, 202701, 1), ('2027-01-11', 2027001, 202702, 1), ('2027-02-01', 2027002, 202705, 1)
 GO
-INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Menge, MengeBasis, Liefertermin) VALUES (1, 501, 5011, 'S-100', 0, '10', '100', '1000', 40, 40, '2026-09-10')
+INSERT INTO abaArtikelPlanVorhersagenImport (Mandant, ImportId, ImportDatum, ImportBenutzer, ImportTyp) VALUES
+ (1, 1, '2026-12-01', 'sa', 'w'), (1, 2, '2026-12-02', 'sa', 'm')
 GO
-INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Menge, MengeBasis, Liefertermin) VALUES (1, 501, 5012, 'S_200', 0, '10', '100', '1000', 5, 5, '2026-09-11')
+INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, XGB,
+                                       RF, DeepLearning, GAM, BestesModell) VALUES
+ (1, 1, 1, 'K-100', 0, '2027-01-04', 11, 10, 12, 11, 10, 11, 0, 12, 10, 'ARIMA'),
+ (1, 1, 2, 'K-100', 0, '2027-01-11', 9, 9, 10, 9, 8, 9, 0, 10, 9, 'ARIMA'),
+ (1, 2, 1, 'K-100', 0, '2027-01-04', 20, 20, 21, 20, 19, 20, 0, 22, 20, 'HWES'),
+ (1, 2, 2, 'K-100', 0, '2027-01-11', 22, 21, 23, 22, 20, 21, 0, 23, 21, 'HWES'),
+ (1, 2, 3, 'K-100', 0, '2027-02-01', 30, 29, 31, 30, 28, 29, 0, 32, 29, 'HWES')
 GO
-INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Menge, MengeBasis, Liefertermin) VALUES (1, 502, 5021, 'S-100', 0, '10', '100', '1000', 25, 25, '2026-10-14')
+INSERT INTO ELBELORArtikelplanung (Mandant, PlanID, Plannummer, Planart, PlanungStart, PlanungEnde) VALUES
+ (1, 1, 'AP-2026', 1, '2026-01-01', '2026-12-31'), (1, 2, 'AP-2025', 1, '2025-01-01', '2025-12-31')
 GO
-INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Menge, MengeBasis, Liefertermin) VALUES (1, 502, 5022, 'S-100', 0, '10', '100', '1000', 15, 15, '2026-10-20')
+DELETE FROM abaDisRessListe WHERE Mandant = 1
 GO
-INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Menge, MengeBasis, Liefertermin) VALUES (1, 503, 5031, 'S-100', 0, '10', '100', '1000', 99, 99, '2026-11-03')
+INSERT INTO abaDisRessListe (Mandant, Artikelnummer, AuspraegungIDKopf, Matchcode, Ressourcenummer, RessAuspraegungID, RessMatchcode, Menge,
+                             UmrechnungsFaktor, Lagermengeneinheit, ResslistenEbene) VALUES
+ (1, 'K-100', 0, 'Kaffee 500 g; gemahlen', 'K-900', 0, 'Rohkaffee; gruen', 0.55, 1, 'kg', 1)
 GO
-INSERT INTO abaDisDatum (Datum, Jahr, Monat, Woche) VALUES ('2027-01-04', 2027, 202701, 202701)
+-- stock movements: two sales issues count for the forecast, a transfer does not; a receipt (stock effect 1)
+DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart IN ('KIV', 'KUM', 'KZU')
 GO
-INSERT INTO abaDisDatum (Datum, Jahr, Monat, Woche) VALUES ('2027-01-11', 2027, 202701, 202702)
+DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = 1 AND BuchungsID BETWEEN 9201 AND 9210
 GO
-INSERT INTO abaDisDatum (Datum, Jahr, Monat, Woche) VALUES ('2027-02-01', 2027, 202702, 202705)
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung, USER_IstAbsatzplanKIWirksam) VALUES
+ (1, 'KIV', 'Verkauf', -1, -1), (1, 'KUM', 'Umlagerung', 0, 0), (1, 'KZU', 'Zugang', 1, 0)
 GO
-INSERT INTO abaArtikelPlanVorhersagenImport (Mandant, ImportId, ImportDatum, ImportBenutzer, ImportTyp) VALUES (1, 1, '2026-12-17', 'sa', 'm')
-GO
-INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, RF, XGB, DeepLearning, GAM) VALUES (1, 1, 1, 'S-100', 0, '2027-01-04', 20, 21, 22, 23, 24, 0, 25, 26, 27)
-GO
-INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, RF, XGB, DeepLearning, GAM) VALUES (1, 1, 2, 'S-100', 0, '2027-01-11', 10, 11, 12, 13, 14, 0, 15, 16, 17)
-GO
-INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, RF, XGB, DeepLearning, GAM) VALUES (1, 1, 3, 'S-100', 0, '2027-02-01', 30, 31, 32, 33, 34, 0, 35, 36, 37)
-GO
-INSERT INTO abaArtikelPlanVorhersagen (Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, RF, XGB, DeepLearning, GAM) VALUES (1, 1, 4, 'X-999', 0, '2027-01-04', 7, 7, 7, 7, 7, 0, 7, 7, 7)
-GO
--- the seeded import drew number 1 of the import counter
-DELETE FROM USysTan WHERE Name = 'abaArtikelPlanVorhersagenImport' AND Mandant = 1
-GO
-INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('abaArtikelPlanVorhersagenImport', 1, 1)
+INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Bewegungsart, Bewegungsdatum, Artikelnummer, AuspraegungID, MengeBasis) VALUES
+ (1, 9201, 'KIV', '2026-10-05', 'K-100', 0, 8), (1, 9202, 'KIV', '2026-10-20', 'K-100', 0, 7), (1, 9203, 'KUM', '2026-10-21', 'K-100', 0, 50),
+ (1, 9204, 'KZU', '2026-10-02', 'K-100', 0, 40)
 GO

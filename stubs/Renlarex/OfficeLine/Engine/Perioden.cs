@@ -10,8 +10,9 @@ namespace Renlarex.OfficeLine.Engine
 
         public Perioden(Mandant man) { _man = man; }
 
-        /// <summary>The period (PeriodeGesamt, year * 1000 + period) containing the date; without a period row year * 1000 + month.</summary>
-        public int Date2Periode(DateTime date)
+        /// <summary>The period (PeriodeGesamt, year * 1000 + period) containing the date; without a period row year * 1000 + month.
+        /// Nullable as in the host (callers read .Value or cast).</summary>
+        public int? Date2Periode(DateTime date)
         {
             using (var cmd = _man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {

@@ -8,6 +8,13 @@ namespace Renlarex.OfficeLine.Wawi.Basic
 {
     public static class Preise
     {
+        /// <summary>The company setting (property 59200) for the calculated purchase price: 0 none, 1 the order's
+        /// cost price, 2 the average purchase price.</summary>
+        public const int PropertyPreispflegeKalkulatorischerEK = 59200;
+
+        public static short PreispflegeKalkulatorischerEKPreis(Mandant mandant, string artikelnummer)
+            => mandant.PropertyManager.GetShortValue(PropertyPreispflegeKalkulatorischerEK);
+
         public static bool GetEKEinzelpreis(Mandant man, string artikelnummer, int auspraegungId, string lieferant, decimal menge, ref decimal preis, ref decimal rabatt, ref int preiseinheit)
         {
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())

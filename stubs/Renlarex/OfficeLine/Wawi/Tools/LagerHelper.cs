@@ -5,8 +5,12 @@ namespace Renlarex.OfficeLine.Wawi.Tools
 {
     public static class LagerHelper
     {
-        /// <summary>The storage location (Lagerkennung) of bin <paramref name="platzId"/>; empty when unknown.</summary>
+        /// <summary>The short name of bin <paramref name="platzId"/> (ELBELORLagerplaetze.Kurzbezeichnung, what the callers
+        /// put into LagerPosition.Kurzbezeichnung); "*" for bin 0 or an unknown bin.</summary>
         public static string GetLagerkennung(Mandant man, int platzId)
-            => man.MainDevice.Lookup.GetString("Lagerkennung", "ELBELORLagerplaetze", "Mandant = " + man.Id + " AND PlatzID = " + platzId);
+        {
+            var name = man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + man.Id + " AND PlatzID = " + platzId, string.Empty);
+            return string.IsNullOrEmpty(name) ? "*" : name;
+        }
     }
 }
