@@ -2326,12 +2326,12 @@ GO
 ALTER TABLE ELBELOREKBelegePositionen ADD LangtextRTF varchar(max) NULL
 GO
 -- The ERP lets the code update the texts of its document lines through the KHK* views.
-CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+CREATE TRIGGER KHKVKBelegePositionen_UpdateText INSTEAD OF UPDATE ON KHKVKBelegePositionen
 BEGIN
     UPDATE ELBELORVKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
 END
 GO
-CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+CREATE TRIGGER KHKEKBelegePositionen_UpdateText INSTEAD OF UPDATE ON KHKEKBelegePositionen
 BEGIN
     UPDATE ELBELOREKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
 END

@@ -38,7 +38,8 @@ namespace SqlServerStandIn
         private static readonly Regex DateDiffMinusDays = new Regex(@"(\bDATEDIFF\s*\(\s*\w+\s*,\s*[^,()]+,\s*)((?:MIN|MAX)\s*\(\s*[\w.\[\]]+\s*\)|[\w.\[\]]+)\s*-\s*(\d+)(?=\s*\))", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex DeleteWithoutFrom = new Regex(@"(^|;)(\s*)DELETE\s+(?!FROM\b)(\[?\w+\]?)(?=\s+WHERE\b|\s*;|\s*$)", Opt);
-        private static readonly Regex CreateTable = new Regex(@"^\s*(?:CREATE|ALTER)\s+TABLE\b", Opt); // column types of CREATE TABLE and ALTER TABLE … ADD
+        private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
+        private static readonly Regex AlterTable = new Regex(@"^\s*ALTER\s+TABLE\b", Opt); // ALTER TABLE … ADD c varchar(max)
         private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
         private static readonly Regex CharType = new Regex(@"(?<!\[)\b(N?VARCHAR|N?CHAR|N?TEXT)\b(?!\])(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt); // not a [bracketed] column name such as [Text]
         private static readonly Regex Clustered = new Regex(@"\b(?:NON)?CLUSTERED\b", Opt);
@@ -79,6 +80,7 @@ namespace SqlServerStandIn
             code = RewriteCast(code);
             code = MoveTop(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
+            if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
             if (CreateTable.IsMatch(code))
             {
                 code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");

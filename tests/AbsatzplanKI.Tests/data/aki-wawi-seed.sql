@@ -44,11 +44,11 @@ INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, 
 GO
 INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, AuspraegungID, Hauptartikelgruppe, Vaterartikelgruppe, Artikelgruppe, Menge, MengeBasis, Liefertermin) VALUES (1, 503, 5031, 'S-100', 0, '10', '100', '1000', 99, 99, '2026-11-03')
 GO
-INSERT INTO abaDisDatum (Datum, Jahr, Monat, Woche) VALUES ('2027-01-04', 2027, 202701, 202701)
+INSERT INTO abaDisDatum (Datum, Monat, Week, Tagesnummer) VALUES ('2027-01-04', 2027001, 202701, 1)
 GO
-INSERT INTO abaDisDatum (Datum, Jahr, Monat, Woche) VALUES ('2027-01-11', 2027, 202701, 202702)
+INSERT INTO abaDisDatum (Datum, Monat, Week, Tagesnummer) VALUES ('2027-01-11', 2027001, 202702, 1)
 GO
-INSERT INTO abaDisDatum (Datum, Jahr, Monat, Woche) VALUES ('2027-02-01', 2027, 202702, 202705)
+INSERT INTO abaDisDatum (Datum, Monat, Week, Tagesnummer) VALUES ('2027-02-01', 2027002, 202705, 1)
 GO
 INSERT INTO abaArtikelPlanVorhersagenImport (Mandant, ImportId, ImportDatum, ImportBenutzer, ImportTyp) VALUES (1, 1, '2026-12-17', 'sa', 'm')
 GO
