@@ -37,12 +37,32 @@ namespace Renlarex.OfficeLine.Data
         public IDbConnection RealConnection => _owner.Connection;
         public IDbTransaction RealTransaction => _owner.Transaction;
 
-        /// <summary>A new open connection on the same database (outside the device's transaction).</summary>
+        /// <summary>A new open connection on the same database (outside the device's transaction). While the device holds
+        /// a write transaction SQLite admits no second writer: the clone then works on the device's connection (what it
+        /// writes, e.g. a counter drawn by GetTanClonedConnection, ends with that transaction), and closing it leaves that open.</summary>
         public IDbConnection CloneRealConnection()
         {
+            if (_owner.Transaction != null) return new SharedConnection(_owner.Connection);
             var c = new TSqlConnection(_owner.Connection.ConnectionString);
             c.Open();
             return c;
+        }
+
+        private sealed class SharedConnection : IDbConnection
+        {
+            private readonly IDbConnection _inner;
+            public SharedConnection(IDbConnection inner) { _inner = inner; }
+            public string ConnectionString { get => _inner.ConnectionString; set { } }
+            public int ConnectionTimeout => _inner.ConnectionTimeout;
+            public string Database => _inner.Database;
+            public ConnectionState State => _inner.State;
+            public IDbTransaction BeginTransaction() => _inner.BeginTransaction();
+            public IDbTransaction BeginTransaction(IsolationLevel il) => _inner.BeginTransaction(il);
+            public void ChangeDatabase(string databaseName) { }
+            public void Close() { }
+            public IDbCommand CreateCommand() => _inner.CreateCommand();
+            public void Open() { }
+            public void Dispose() { }
         }
     }
 
