@@ -12,9 +12,9 @@ DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID IN (501, 502, 
 GO
 DELETE FROM abaDisDatum
 GO
-DELETE FROM abaArtikelPlanVorhersagenImport WHERE Mandant = 1 AND ImportId = 1
+DELETE FROM abaArtikelPlanVorhersagenImport WHERE Mandant = 1
 GO
-DELETE FROM abaArtikelPlanVorhersagen WHERE Mandant = 1 AND ImportId = 1
+DELETE FROM abaArtikelPlanVorhersagen WHERE Mandant = 1
 GO
 UPDATE USysSecurityUser SET EMail = 'sa@example.test', Description = 'Systemverwalter' WHERE UserName = 'sa'
 GO
@@ -64,4 +64,14 @@ GO
 DELETE FROM USysTan WHERE Name = 'abaArtikelPlanVorhersagenImport' AND Mandant = 1
 GO
 INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('abaArtikelPlanVorhersagenImport', 1, 1)
+GO
+-- stock issues of S-100 by a movement type that counts for the forecast (export mode LagerUmsatz)
+DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'AKIWA'
+GO
+DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = 1 AND BuchungsID IN (88001, 88002)
+GO
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung, USER_IstAbsatzplanKIWirksam) VALUES (1, 'AKIWA', 'Warenausgang Verkauf', -1, -1)
+GO
+INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Bewegungsart, Artikelnummer, AuspraegungID, MengeBasis, Bewegungsdatum) VALUES
+ (1, 88001, 'AKIWA', 'S-100', 0, 12, '2026-11-05'), (1, 88002, 'AKIWA', 'S-100', 0, 8, '2026-11-20')
 GO
