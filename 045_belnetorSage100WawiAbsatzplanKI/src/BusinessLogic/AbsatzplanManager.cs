@@ -54,7 +54,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 				{
 					case AbsatzplanImportModus.PlanErweitern:
 						// Exactly one operative plan makes the mode switch to extending that plan,
-						// so later steps never see the ImportInOperativenAbsatzplan mode in this
+						// so later steps never see the PlanErweitern mode in this
 						// case. With zero or several plans, the item is reset and an error is
 						// recorded instead.
 						if (plannummern.Count()==1)
