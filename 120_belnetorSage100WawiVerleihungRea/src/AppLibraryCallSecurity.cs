@@ -1,5 +1,6 @@
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.RealTimeData.Security;

@@ -1,4 +1,5 @@
 using Renlarex.OfficeLine.Wawi.Tools;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.OfficeLine.Engine;
 
 namespace belnetor.Sage100.Wawi.Belegsteuerung.Entities

@@ -44,7 +44,7 @@ namespace belnetor.Sage100.Wawi.Verleihung.RealTimeData.Macros
                 var kennzeichen = ConversionHelper.ToString(parameters.TryGetItem("_Kennzeichen").Value);
                 Erfassungsart erfassungsart = (Erfassungsart)ConversionHelper.ToInt16(parameters.TryGetItem("_Erfassungsart").Value);
                 var wirkung = BelegartHelper.VerleihungBewegungWirkung(Mandant, kennzeichen, erfassungsart);
-                var istVerleihung = wirkung != EnumVerleihung.VerleihWirkung.Undefiniert;
+                var istVerleihung = wirkung != EnumVerleihung.VerleihWirkung.None;
 
                 if (istVerleihung)
                 {

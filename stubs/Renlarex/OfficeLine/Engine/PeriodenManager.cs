@@ -6,5 +6,8 @@ namespace Renlarex.OfficeLine.Engine
         public PeriodenManager(Mandant man) { Perioden = new Perioden(man); }
 
         public Perioden Perioden { get; }
+
+        /// <summary>The period (year * 1000 + period) containing the date.</summary>
+        public int? PeriodeCurrent(System.DateTime date, int jahr) => Perioden.Date2Periode(date);
     }
 }

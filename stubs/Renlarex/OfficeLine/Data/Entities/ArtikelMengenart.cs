@@ -7,6 +7,11 @@ namespace Renlarex.OfficeLine.Data.Entities
         Basismengenart = 0,
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
-        Lagermengenart = 3
+        Lagermengenart = 3,
+        // names used by the price entry (057) and trade kits (048); Alle: a price valid for every kind
+        Basismenge = Basismengenart,
+        Handelsmenge = Handelsmengenart,
+        Verpackungsmenge = Verpackungsmengenart,
+        Alle = -1
     }
 }
