@@ -1,10 +1,12 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Data.IGenericRecordset (and its state enum and the
 // recordset GenericConnection.OpenRecordset returns): an ADO-style recordset over the rows of a query, read into memory
-// when opened and positioned on the first row (BOF/EOF, MoveNext, rs("Field")). It is also an IGenericReader: Read
-// steps onto the first row, then onward.
+// when opened and positioned on the first row (BOF/EOF, MoveFirst/Next/Previous/Last, rs("Field")). Fields set through
+// rs("Field") = value are written back by Update to the table named after FROM, matching the row by the values it was
+// read with. It is also an IGenericReader: Read steps onto the first row, then onward.
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Text.RegularExpressions;
 using Renlarex.Core.Tools;
 
 namespace Renlarex.OfficeLine.Data
@@ -15,32 +17,42 @@ namespace Renlarex.OfficeLine.Data
         Open = 1
     }
 
-    public interface IGenericRecordset : IDisposable
+    public interface IGenericRecordset : IGenericRecord, IDisposable
     {
         bool BOF { get; }
         bool EOF { get; }
         GenericRecordsetState State { get; }
-        object this[string name] { get; }
+        int RecordCount { get; }
+        bool HasRows { get; }
+        object this[string name] { get; set; }
         object this[int index] { get; }
+        void MoveFirst();
         void MoveNext();
+        void MovePrevious();
+        void MoveLast();
+        void Update();
         void Close();
-        string GetString(string name);
-        short GetInt16(string name);
-        int GetInt32(string name);
-        decimal GetDecimal(string name);
-        bool GetDBBoolean(string name);
     }
 
     internal sealed class GenericRecordset : IGenericRecordset, IGenericReader
     {
+        private readonly GenericConnection _conn;
+        private readonly string _table;
         private readonly List<object[]> _rows = new List<object[]>();
+        private readonly List<object[]> _original = new List<object[]>();
         private readonly List<string> _names = new List<string>();
         private readonly Dictionary<string, int> _ordinals = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
+        private readonly Dictionary<string, object> _changed = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         private int _pos;
         private bool _readStarted;
 
-        internal GenericRecordset(IDbCommand cmd)
+        internal GenericRecordset(IDbCommand cmd) : this(null, cmd) { }
+
+        internal GenericRecordset(GenericConnection conn, IDbCommand cmd)
         {
+            _conn = conn;
+            var m = Regex.Match(cmd.CommandText ?? string.Empty, @"\bFROM\s+(?:dbo\.)?\[?([A-Za-z0-9_]+)\]?", RegexOptions.IgnoreCase);
+            _table = m.Success ? m.Groups[1].Value : null;
             using (var r = cmd.ExecuteReader())
             {
                 for (int i = 0; i < r.FieldCount; i++)
@@ -53,6 +65,7 @@ namespace Renlarex.OfficeLine.Data
                     var row = new object[r.FieldCount];
                     r.GetValues(row);
                     _rows.Add(row);
+                    _original.Add((object[])row.Clone());
                 }
             }
             State = GenericRecordsetState.Open;
@@ -61,7 +74,19 @@ namespace Renlarex.OfficeLine.Data
         public bool BOF => _rows.Count == 0 || _pos < 0;
         public bool EOF => _pos >= _rows.Count;
         public GenericRecordsetState State { get; private set; }
-        public object this[string name] => Current[GetOrdinal(name)];
+        public int RecordCount => _rows.Count;
+        public bool HasRows => _rows.Count > 0;
+
+        public object this[string name]
+        {
+            get => Current[GetOrdinal(name)];
+            set
+            {
+                Current[GetOrdinal(name)] = value;
+                _changed[name] = value;
+            }
+        }
+
         public object this[int index] => Current[index];
 
         private object[] Current
@@ -74,17 +99,53 @@ namespace Renlarex.OfficeLine.Data
             }
         }
 
-        public void MoveNext() { if (_pos < _rows.Count) _pos++; }
+        public void MoveFirst() { _pos = 0; _changed.Clear(); }
+        public void MoveNext() { if (_pos < _rows.Count) _pos++; _changed.Clear(); }
+        public void MovePrevious() { if (_pos >= 0) _pos--; _changed.Clear(); }
+        public void MoveLast() { _pos = _rows.Count - 1; _changed.Clear(); }
         public void Close() => State = GenericRecordsetState.Closed;
         public void Dispose() => Close();
 
+        /// <summary>Writes the changed fields of the current row to the table of the query.</summary>
+        public void Update()
+        {
+            if (_changed.Count == 0) return;
+            if (_table == null || _conn == null) throw new InvalidOperationException("The recordset has no table to update.");
+            var cmd = _conn.NewCommand(null);
+            var set = new List<string>();
+            var where = new List<string>();
+            var n = 0;
+            foreach (var kv in _changed)
+            {
+                set.Add(kv.Key + " = @p" + n);
+                GenericDevice.AddParameter(cmd, "p" + n++, kv.Value);
+            }
+            var original = _original[_pos];
+            for (var i = 0; i < _names.Count; i++)
+            {
+                if (original[i] == null || original[i] is DBNull) { where.Add(_names[i] + " IS NULL"); continue; }
+                where.Add(_names[i] + " = @p" + n);
+                GenericDevice.AddParameter(cmd, "p" + n++, original[i]);
+            }
+            cmd.CommandText = "UPDATE " + _table + " SET " + string.Join(", ", set) + " WHERE " + string.Join(" AND ", where);
+            cmd.ExecuteNonQuery();
+            _original[_pos] = (object[])_rows[_pos].Clone();
+            _changed.Clear();
+        }
+
+        // IGenericRecord
         public object GetValue(string name) => this[name];
         public string GetString(string name) => ConversionHelper.ToString(this[name]);
         public short GetInt16(string name) => ConversionHelper.ToInt16(this[name]);
         public int GetInt32(string name) => ConversionHelper.ToInt32(this[name]);
         public decimal GetDecimal(string name) => ConversionHelper.ToDecimal(this[name]);
+        public double GetDouble(string name) => ConversionHelper.ToDouble(this[name]);
+        public DateTime GetDateTime(string name) => ConversionHelper.ToDateTime(this[name]);
+        public bool GetBoolean(string name) => ConversionHelper.ToBoolean(this[name]);
         public bool GetDBBoolean(string name) => ConversionHelper.ToBoolean(this[name]);
-        public bool HasRows => _rows.Count > 0;
+        public DateTime? GetNullableDateTime(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (DateTime?)null : ConversionHelper.ToDateTime(v); }
+        public decimal? GetNullableDecimal(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (decimal?)null : ConversionHelper.ToDecimal(v); }
+        public bool IsDBNull(string name) => ConversionHelper.IsNullValue(this[name]);
         public bool Contains(string name) => _ordinals.ContainsKey(name);
 
         // IGenericReader

@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Engine
     public class Waehrung
     {
         public string Kennzeichen { get; set; }
+        /// <summary>The currency code under its other name.</summary>
+        public string Wkz => Kennzeichen;
         public short Nachkommastellen { get; set; } = 2;
         public decimal Kurs { get; set; } = 1m;
         public bool Floating { get; set; }
