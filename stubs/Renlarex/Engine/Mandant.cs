@@ -198,22 +198,30 @@ namespace Renlarex.OfficeLine.Engine
             Console.WriteLine(line);
         }
 
+        /// <summary>Raised by DoMeterInit/DoMeterUpdate/DoMeterRemove (a scheduled task maps them to its progress reports).</summary>
+        public event EventHandler<Renlarex.OfficeLine.Wawi.Basic.MeterEventArgs> MeterInit, MeterUpdate, MeterRemove;
+        private int _meterMax;
+
         public void DoMeterInit(string text) => DoMeterInit(text, 0);
         public void DoMeterInit(string text, int max)
         {
             MeterText = text;
             MeterValue = 0;
+            _meterMax = max;
             Write("[meter] " + text);
+            MeterInit?.Invoke(this, new Renlarex.OfficeLine.Wawi.Basic.MeterEventArgs(text, max));
         }
         public void DoMeterUpdate() => DoMeterUpdate(null);
         public void DoMeterUpdate(string text)
         {
             MeterValue++;
             Write("[meter " + MeterValue + "] " + (text ?? MeterText));
+            MeterUpdate?.Invoke(this, new Renlarex.OfficeLine.Wawi.Basic.MeterEventArgs(text ?? MeterText, _meterMax));
         }
         public void DoMeterRemove()
         {
             Write("[meter done] " + MeterText);
+            MeterRemove?.Invoke(this, new Renlarex.OfficeLine.Wawi.Basic.MeterEventArgs(MeterText, _meterMax));
             MeterText = null;
         }
         public void DoStatusSet(string text)
