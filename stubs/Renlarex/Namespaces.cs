@@ -375,3 +375,4 @@ namespace Renlarex.Shared.ServiceModel { internal static class NamespaceMarker {
 namespace Renlarex.Shared.ServiceModel.CoreBase { internal static class NamespaceMarker { } }
 namespace Renlarex.Shared.Services { internal static class NamespaceMarker { } }
 namespace Renlarex.Shared.Utilities { internal static class NamespaceMarker { } }
+namespace Renlarex.OfficeLine.Data.Entities.File { internal static class NamespaceMarker { } }

@@ -6,6 +6,7 @@ using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Engine;
 using System.Collections.Generic;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
 {
