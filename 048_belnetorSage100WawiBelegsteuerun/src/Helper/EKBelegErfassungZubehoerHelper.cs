@@ -6,6 +6,7 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.Helper
     using Renlarex.OfficeLine.Wawi.BelegEngine;
     using Renlarex.OfficeLine.Wawi.Tools;
     using Renlarex.OfficeLine.Wawi.ValidationEngine;
+    using Renlarex.Shared.RealTimeData.Common;
     using Renlarex.Core.Tools;
     using Renlarex.Shared.RealTimeData.Common.Utilities;
     using Renlarex.Core.Data;

@@ -40,10 +40,10 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.Helper
 
                 var standortArtikel = standort.Artikel.FirstOrDefault(p => p.Artikelnummer == position.Artikelnummer && p.AuspraegungID == position.AuspraegungsHandle);
 
-                if(standortArtikel.PlatzID.GetValueOrDefault() != 0)
+                if(standortArtikel.PlatzID != 0)
                 {
-                    var lagerplatz = mandant.MainDevice.Entities.Lagerplaetze.GetItem(standortArtikel.PlatzID.GetValueOrDefault(), mandant.Id).KurzbezeichnungValue;
-                    position.SetLagerplatz(standortArtikel.PlatzID.GetValueOrDefault(), lagerplatz);
+                    var lagerplatz = mandant.MainDevice.Entities.Lagerplaetze.GetItem(standortArtikel.PlatzID, mandant.Id).KurzbezeichnungValue;
+                    position.SetLagerplatz(standortArtikel.PlatzID, lagerplatz);
                 }
             }
             catch (Exception ex)

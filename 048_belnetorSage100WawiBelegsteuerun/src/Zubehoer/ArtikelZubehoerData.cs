@@ -1,6 +1,5 @@
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Data;
-using Enum;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
 using System.Collections.Generic;

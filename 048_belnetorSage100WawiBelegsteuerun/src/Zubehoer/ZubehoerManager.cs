@@ -1,6 +1,7 @@
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Wawi.Belegsteuerung.Helper;
 using Renlarex.Core.Tools;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Basic;
 using Renlarex.OfficeLine.Wawi.BelegEngine;

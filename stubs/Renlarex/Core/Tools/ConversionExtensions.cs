@@ -6,6 +6,8 @@ namespace Renlarex.Core.Tools
     {
         public static int ToInt32(this object value) => ConversionHelper.ToInt32(value);
         public static short ToInt16(this object value) => ConversionHelper.ToInt16(value);
+        /// <summary>The value as text (null gives an empty string); <paramref name="trim"/> trims it.</summary>
+        public static string ToString(this object value, bool trim) => trim ? ConversionHelper.ToString(value).Trim() : ConversionHelper.ToString(value);
         public static bool ToBoolean(this object value) => ConversionHelper.ToBoolean(value);
         public static int ToInt32(this string value) => ConversionHelper.ToInt32(value);
         public static short ToInt16(this string value) => ConversionHelper.ToInt16(value);

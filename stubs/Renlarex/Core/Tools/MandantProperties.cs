@@ -65,6 +65,12 @@ namespace Renlarex.Core.Tools
 
         public short GetInt16(int id) => Get(id, 0);
 
+        public int GetInt32(int id)
+        {
+            var v = _manager.GetValue(id);
+            return v == null ? 0 : ConversionHelper.ToInt32(v);
+        }
+
         // values set in this session win over the stored ones
         private readonly System.Collections.Generic.Dictionary<int, short> _set = new System.Collections.Generic.Dictionary<int, short>();
 

@@ -27,6 +27,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class BelegDataServiceTransfer
     {
         public bool IstBearbeitbar { get; set; }
+        public int AnzZubehoerLoeschen { get; set; }
+        public int AnzTextposLoeschen { get; set; }
+        public int VKUrsprungsHandleGeloescht { get; set; }
         public string VKProjektnummerErfassung { get; set; }
         public bool HatSteuerAenderung { get; set; }
         public bool IstBelegUebernahmeMoeglich { get; set; }
@@ -152,7 +155,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Angebotsstatus VKAngebotsstatus { get; set; }
         public bool GetKommissionierung { get; set; }
         public LagerJob LagerJob { get; set; }
-        public BelegPositionCollection Positionen { get; }
+        public BelegPositionCollection Positionen { get; set; }
+        public DateTime Valutadatum { get; set; }
+        /// <summary>The document type is a framework-contract (RAV) type; the stand-in knows none.</summary>
+        public bool IstRavBelegart() => false;
+        public bool IstVorverkaufsbeleg { get; set; }
+        public int VKUrsprungsHandleTemporaer { get; set; }
+
+        /// <summary>The number for a new position of the type at <paramref name="reihenfolge"/>: one more than the highest number so far.</summary>
+        public string GetNextPositionnumber(Positionstyp positionstyp, int reihenfolge, bool einfuegen)
+            => (Positionen.Select(p => int.TryParse(p.Positionsnummer, out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString(CultureInfo.InvariantCulture);
         public BelegZkdCollection ZKDs { get; set; } = new BelegZkdCollection();
         public BelegZuschlagCollection Zuschlaege { get; set; } = new BelegZuschlagCollection();
         public BelegStaffelrabattCollection Staffelrabatte { get; set; } = new BelegStaffelrabattCollection();
@@ -300,6 +312,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             if (string.IsNullOrEmpty(A0Konto)) Errors.AppendError(25020, "Kein Konto.");
             return Errors.NumberOfErrors == 0;
         }
+
+        public void Calculate(bool mitPositionen, bool mitZuschlaegen) => Calculate(mitPositionen);
 
         public void Calculate(bool mitPositionen = true)
         {

@@ -7,6 +7,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public static class BelegManager
     {
+        /// <summary>A new position may be added while the document is not handed to accounting and has no follow-up document.</summary>
+        public static bool CanAddNewPosition(Mandant mandant, Beleg beleg) => beleg != null && beleg.FibuHandle == 0 && !beleg.HatFolgebeleg;
+
         /// <summary>Payment terms of document <paramref name="belegHandle"/>: one line, due on the document date, over the gross amount.</summary>
         public static void FillZkdCollection(Mandant mandant, Erfassungsart erfassungsart, int belegHandle, bool skontoZieltag, int mindestZahlungsziel, ref BelegZkdCollection zkds)
         {

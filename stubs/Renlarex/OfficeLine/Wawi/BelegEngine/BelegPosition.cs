@@ -15,6 +15,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
     public class BelegPositionVerursacherCollection : List<BelegPositionVerursacher> { }
 
+    /// <summary>Data service flags of a position (BelegPosition.DataServiceTransfer).</summary>
+    public class BelegPositionDataServiceTransfer
+    {
+        public bool VKZubehoerLoeschen { get; set; }
+        public bool TextposLoeschen { get; set; }
+    }
+
     public class BelegPosition
     {
         public BelegPosition(Beleg parent)
@@ -75,6 +82,40 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RahmenvertragPosHandleLoad { get; set; }
         public Stuecklistentyp Stuecklistentyp { get; set; }
         public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
+        /// <summary>Elements removed from the bill of materials since the last save.</summary>
+        public BelegStuecklisteCollection StuecklisteDeleted { get; set; } = new BelegStuecklisteCollection();
+        public BelegPositionDataServiceTransfer DataServiceTransfer { get; } = new BelegPositionDataServiceTransfer();
+        public ZubehoerAktualisieren VKZubehoerAktualisieren { get; set; }
+        public int VKZubehoerHandle { get; set; }
+        public short VKZubehoerZuordnung { get; set; }
+        public string VKZubehoerartikelZu { get; set; } = string.Empty;
+        public int VKUrsprungsHandleLoad { get; set; }
+        public int BezugZuPosition { get; set; }
+        public short EinzelpreisNks { get; set; } = 2;
+        public bool HatFolgeVorgangspos { get; set; }
+        public decimal Rabatt { get; set; }
+        public int RahmenvertragsHandle { get; set; }
+        /// <summary>Position of the line in its document (1-based); 0 when it is not in one.</summary>
+        public int Reihenfolge => Parent == null ? 0 : Parent.Positionen.IndexOf(this) + 1;
+
+        /// <summary>Appends a bill-of-materials element for the article with the base quantity and returns it.</summary>
+        public BelegStueckliste InitializeStuecklistenelement(string artikelnummer, int auspraegungsHandle, decimal mengeBasis)
+        {
+            var element = new BelegStueckliste { Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle };
+            Stueckliste.Add(element);
+            return element;
+        }
+
+        public void RefreshStatusmengen() { }
+
+        /// <summary>Books the whole quantity on the one stock place.</summary>
+        public void SetLagerplatz(int platzHandle, string kurzbezeichnung)
+            => Lagerplatz = new LagerPositionCollection { new LagerPosition { PlatzHandle = platzHandle, Kurzbezeichnung = kurzbezeichnung, Menge = Menge, MengeBasis = MengeBasis } };
+
+        public bool get_IstPositionstypWirkung(PositionstypWirkung wirkung)
+            => wirkung == PositionstypWirkung.Artikel ? Positionstyp == Positionstyp.Artikel : Positionstyp == Positionstyp.Textinformation;
+
+        public void RefreshMenge() => RefreshMenge(true);
         public LagerPositionCollection Lagerplatz { get; set; }
         public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
         public ParameterBag GARRITIXProperties { get; } = new ParameterBag();

@@ -10,6 +10,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         public Beleg Parent { get; }
         public BelegPosition ItemByIndex(int index) => this[index];
+        /// <summary>Adds the position keeping its handle.</summary>
+        public void AddWithoutNewHandle(BelegPosition position) => Add(position);
         public void Remove(int index) => RemoveAt(index);
 
         /// <summary>Positions removed from the document; a saved position removed here is deleted on save.</summary>

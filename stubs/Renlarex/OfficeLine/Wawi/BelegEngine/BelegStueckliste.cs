@@ -15,6 +15,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Artikelnummer { get; set; }
         public int AuspraegungsHandle { get; set; }
         public decimal Einzelpreis { get; set; }
+        public short EinzelpreisNks { get; set; } = 2;
+        public decimal Gesamtpreis { get; set; }
+        public decimal GesamtpreisInternEW { get; set; }
+        public int PositionsHandle { get; set; }
+        public int Referenz { get; set; }
+        public int Sortierung { get; set; }
         public bool IstEinzelpreisManuell { get; set; }
         public decimal MengeBasis { get; set; }
         public short MengeBasisNks { get; set; } = 3;

@@ -11,6 +11,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikelkalkulation = 5,
         Reserviert = 6,
         TauschAustauschposition = 7,
-        LagerpositionBiotechnologie = 8
+        LagerpositionBiotechnologie = 8,
+        // names of the document control (048)
+        Normal = Artikel,
+        Text = Textinformation,
+        Freitext = 9,
+        Lohn = 10
     }
 }

@@ -13,6 +13,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Dokument = 64,
         Downloadarchiv = 128,
         Kommentar = 256,
-        KommentarAktionsEnde = 512
+        KommentarAktionsEnde = 512,
+        // names of the purchase accessory lines (048): an accessory line carries bit 16
+        NoZubehoer = Keine,
+        Zubehoer = 16,
+        ZubehoerAnlageaufnahme = 1024,
+        Gruppe = 2048
     }
 }

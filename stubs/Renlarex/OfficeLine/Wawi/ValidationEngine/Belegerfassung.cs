@@ -12,6 +12,10 @@ namespace Renlarex.OfficeLine.Wawi.ValidationEngine
     {
         public Belegerfassung() { }
         public Belegerfassung(bool silent, ValidationRule rule) { }
+        public Belegerfassung(ValidationRule rule) { }
+
+        /// <summary>A position may be inserted after it while its document is not handed to accounting.</summary>
+        public bool CanInsertPosition(BelegPosition position) => position?.Parent == null || position.Parent.FibuHandle == 0;
 
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
         public bool HatValidierungsfehler { get; set; }

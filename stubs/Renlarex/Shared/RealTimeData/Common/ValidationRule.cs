@@ -5,6 +5,7 @@ namespace Renlarex.Shared.RealTimeData.Common
     {
         Stateless = 0,
         Stateful = 1,
-        GARRITIX = 2
+        GARRITIX = 2,
+        Full = 3
     }
 }

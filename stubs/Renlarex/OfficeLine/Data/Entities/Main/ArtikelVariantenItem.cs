@@ -9,5 +9,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public decimal? LetzterEK { get; set; }
         public decimal? MittlererEK { get; set; }
         public decimal? KalkulatorischerEK { get; set; }
+        /// <summary>The variant has accessory links (ELBELORArtikelVarianten.HatZubehoer, -1 = yes).</summary>
+        public short? HatZubehoer { get; set; }
+        public short HatZubehoerValue => HatZubehoer ?? 0;
     }
 }

@@ -7,6 +7,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short Mandant { get; set; }
         public string Lagerkennung { get; set; }
         public string Kurzbezeichnung { get; set; }
+        public string KurzbezeichnungValue => Kurzbezeichnung ?? string.Empty;
         public string Platzbezeichnung { get; set; }
         public int? Dimension1 { get; set; }
         public int? Dimension2 { get; set; }

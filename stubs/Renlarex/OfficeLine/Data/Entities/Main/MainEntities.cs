@@ -26,9 +26,11 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Mandant", "Stapelkennung");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
+            VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
+        public EntityTable<VariantenAnzeigeTexteItem> VariantenAnzeigeTexte { get; }
         public ArtikelStuecklisteRepository ArtikelStueckliste { get; }
         public EntityTable<IVBelegeItem> IVBelege { get; }
         public IVBelegePositionenRepository IVBelegePositionen { get; }
