@@ -10,6 +10,7 @@ using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
 using Renlarex.OfficeLine.Wawi.Services;
+using BelegManager = belnetor.Sage100.Wawi.Belegsteuerung.BusinessLogic.BelegManager;
 
 namespace belnetor.Sage100.Wawi.Belegsteuerung.GARRITIX
 {

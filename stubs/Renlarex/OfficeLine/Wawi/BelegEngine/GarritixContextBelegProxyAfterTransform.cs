@@ -18,6 +18,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         public Beleg Beleg { get; }
         public int QuellbelegHandle { get; }
+        public int UrsprungBelegHandle => QuellbelegHandle;
         public Beleg Quellbeleg { get; }
     }
 }

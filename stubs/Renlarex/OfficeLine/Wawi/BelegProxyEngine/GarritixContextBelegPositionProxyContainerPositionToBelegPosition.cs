@@ -15,6 +15,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
         }
 
         public BelegPosition Position { get; }
+        /// <summary>The document of the position.</summary>
+        public Beleg Beleg => Position?.Parent;
         public DataContainer DataContainerPosition { get; }
     }
 }
