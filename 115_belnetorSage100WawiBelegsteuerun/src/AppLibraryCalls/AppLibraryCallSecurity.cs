@@ -1,6 +1,7 @@
 namespace belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.AppLibraryCalls
 {
 	using System;
+	using Renlarex.Core.Data;
 	using Renlarex.OfficeLine.Engine;
 	using Renlarex.OfficeLine.Shared;
 

@@ -1,7 +1,5 @@
 using belnetor.Sage100.Wawi.Belegsteuerung.Entities;
 using belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.DataContainers;
-using belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.HandelsucklistenHaupt;
-using belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.HandelsucklistenPosition;
 using belnetor.Shared.Data;
 using Newtonsoft.Json;
 using Renlarex.Core.Tools;

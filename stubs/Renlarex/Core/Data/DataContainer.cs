@@ -5,8 +5,19 @@ using System.Collections.Generic;
 
 namespace Renlarex.Core.Data
 {
-    public class DataContainer
+    public class DataContainer : IDataContainerElement
     {
+        public DataContainer() { }
+
+        /// <summary>A container with the fields, key and uuid of the element.</summary>
+        public DataContainer(IDataContainerElement element)
+        {
+            if (element == null) return;
+            foreach (var f in element.FieldEntries) _fields[f.Key] = f.Value;
+            KeyValue = element.KeyValue;
+            UuidValue = element.UuidValue;
+        }
+
         private readonly Dictionary<string, object> _fields = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
         private readonly Dictionary<string, object> _children = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
@@ -23,11 +34,22 @@ namespace Renlarex.Core.Data
         public DataContainerState State { get; set; }
 
         public bool ContainsField(string name) => _fields.ContainsKey(name);
+
+        /// <summary>The field value as <typeparamref name="T"/>; default when the field is missing or null (booleans: nonzero is true).</summary>
+        public T GetValue<T>(string name)
+        {
+            if (!_fields.TryGetValue(name, out var v) || v == null || v is DBNull) return default(T);
+            if (v is T t) return t;
+            var type = Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T);
+            if (type == typeof(bool)) return (T)(object)Renlarex.Core.Tools.ConversionHelper.ToBoolean(v);
+            return (T)Convert.ChangeType(v, type, System.Globalization.CultureInfo.InvariantCulture);
+        }
         public bool TryGetValue(string name, out object value) => _fields.TryGetValue(name, out value);
         public void Fill(string name, object value) => _fields[name] = value;
 
         public bool ContainsChild(string name) => _children.ContainsKey(name);
         public object GetChild(string name) => _children.TryGetValue(name, out var c) ? c : null;
+        public T GetChild<T>(string name) where T : class => GetChild(name) as T;
         public void SetChild(object child, string name) => _children[name] = child;
     }
 }

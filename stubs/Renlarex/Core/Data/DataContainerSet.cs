@@ -6,4 +6,9 @@ namespace Renlarex.Core.Data
     public class DataContainerSet : List<DataContainer>
     {
     }
+
+    /// <summary>A child table of typed containers.</summary>
+    public class DataContainerSet<T> : List<T> where T : DataContainer
+    {
+    }
 }
