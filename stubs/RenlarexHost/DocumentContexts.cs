@@ -60,6 +60,46 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.VKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                // the document-control (Belegsteuerung) events: QuellBelID=<source document>
+                case L.Vorgang_nach_Übernehmen:
+                case L.Angebot_nach_Übernehmen:
+                    return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var q1) ? int.Parse(q1, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg);
+                case L.Beleg_nach_Übernehmen:
+                case L.Bestellung_nach_Übernehmen:
+                    return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
+                case L.Lieferavis_Beleg_nach_Übernehmen:
+                case L.Lieferschein_Beleg_nach_Übernehmen:
+                    var quelle = args.TryGetValue("QuellBelID", out var q2) ? int.Parse(q2, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
+                    var quellbeleg = new Beleg(man, beleg.Erfassungsart);
+                    return new GarritixContextBelegProxyAfterTransform(beleg, quelle, quellbeleg.Load(quelle) ? quellbeleg : null);
+                case L.Lieferavis_Vorgang_Position_nach_Übernehmen:
+                case L.Bestell_Angebot_Position_nach_Übernehmen:
+                case L.Vorgang_Position_Artikel_setzen:
+                case L.Vorgang_Position_Neuberechnen:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.Beleg_Positionen_kopieren:
+                case L.Beleg_Positionen_klonen:
+                    var kopie = pos == null ? null : new BelegPosition(beleg) { Positionstyp = pos.Positionstyp, Artikelnummer = pos.Artikelnummer, AuspraegungsHandle = pos.AuspraegungsHandle, Bezeichnung1 = pos.Bezeichnung1, Mengeneinheit = pos.Mengeneinheit, Menge = pos.Menge, MengeBasis = pos.MengeBasis, Einzelpreis = pos.Einzelpreis };
+                    if (kopie != null) beleg.Positionen.Add(kopie);
+                    return new GarritixContextBelegPositionCopy(man, id, pos, kopie);
+                case L.Beleg_Prüfen:
+                    return new GarritixContextBelegBeforeSave(man, id, beleg);
+                case L.Beleg_Service_Call:
+                case L.Beleg_Service_nach_Call:
+                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc2) ? sc2 : string.Empty);
+                case L.BelegBelegProxyBelegToContainerVk:
+                    PrintContainer = container;
+                    return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
+                case L.BelegBelegProxyContainerToBelegEk:
+                    return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
+                case L.EKBelegPositionProxyBelegPositionToContainerPosition:
+                    PrintContainer = container;
+                    return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
+                case L.EKBelegPositionProxyContainerPositionToBelegPosition:
+                    return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                case L.PelriroUebergabeVk:
+                    // the invoice as the hand-over to accounting builds it: booked on the document date in its period
+                    return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -1,0 +1,49 @@
+-- Seed for BST-01/BST-04 (048/049 GARRITIX handler): document types with the user fields that switch on the take-over of
+-- delivery date and currency from the source document, an order confirmation in USD (BelID 1, delivery 2026-12-20) and a
+-- delivery note (BelID 2) made from it; the FiBu hand-over mode (MandantProperties 250207301) is 'Monatsende' (4).
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, Projekt, GG, GGBestellt, GGBestelltWirkung, GGGeliefert, GGGeliefertWirkung, GGBerechnet, GGBerechnetWirkung, Lagerbuchung, LagerbuchungWirkung, FibuUebergabe)
+VALUES ('VVA', 'Angebot', 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0),
+       ('VVB', 'Auftragsbestätigung', 0, 1, -1, 1, 0, 0, 0, 0, 0, 0, 0),
+       ('VVL', 'Lieferschein', 0, 1, 0, 0, -1, 1, 0, 0, -1, -1, 0),
+       ('VVR', 'Rechnung', 0, 1, 0, 0, 0, 0, -1, 1, 0, 0, -1)
+GO
+INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, Projekt, GG, GGBestellt, GGBestelltWirkung, GGGeliefert, GGGeliefertWirkung, Lagerbuchung, LagerbuchungWirkung, FibuUebergabe)
+VALUES ('EEB', 'Bestellung', 0, 1, -1, 1, 0, 0, 0, 0, 0),
+       ('EEW', 'Wareneingang', 0, 1, 0, 0, -1, 1, -1, 1, 0)
+GO
+INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, IstGesperrt, Aktiv) VALUES ('D100', 'D', 1, 'Kunde Berger', 100, 0, -1), ('K200', 'K', 1, 'Lieferant Maier', 200, 0, -1)
+GO
+INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1) VALUES (100, 1, 'Berger GmbH'), (200, 1, 'Maier AG')
+GO
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Basismengeneinheit, DezimalstellenBasis, Verkaufsmengeneinheit, DezimalstellenVK, UmrechnungsfaktorVK, VerpackungseinheitVK, UmrechnungsfaktorVPVK, Lagermengeneinheit, DezimalstellenLager, UmrechnungsFaktorLME, Lagerfuehrung, Aktiv)
+VALUES ('A-100', 1, 'Schraube M8', 'Stk', 0, 'Stk', 0, 1, 'Karton', 12, 'Stk', 0, 1, -1, -1)
+GO
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, Bearbeiter, Liefertermin, WKz, SaveStatus, Interessent, Kommissionierungsfreigabe)
+VALUES (1, 1, 'VVB', 5001, '2026-12-01', 2026, 2026012, 'D100', 1, 'sa', '2026-12-20', 'EUR', 2, 0, -1),
+       (1, 2, 'VVL', 6001, '2026-12-10', 2026, 2026012, 'D100', 1, 'sa', '2026-12-20', 'EUR', 2, 0, 0)
+GO
+UPDATE ELBELORVKBelege SET ReferenzBelID = 1 WHERE Mandant = 1 AND BelID = 2
+GO
+INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 1, 1), (1, 2, 1)
+GO
+INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis)
+VALUES (1, 1, 101, 11, '1', 1, 'A-100', 0, 'Schraube M8', 'Stk', 36, 36, 0.5, 18),
+       (1, 1, 102, 12, '2', 1, 'A-100', 0, 'Schraube M8', 'Stk', 10, 10, 0.5, 5),
+       (1, 2, 201, 11, '1', 1, 'A-100', 0, 'Schraube M8', 'Stk', 36, 36, 0.5, 18)
+GO
+UPDATE ELBELORVKBelege SET WKz = 'USD', Liefertermin = '2026-12-24' WHERE Mandant = 1 AND BelID = 1
+GO
+UPDATE ELBELORVKBelege SET Liefertermin = NULL WHERE Mandant = 1 AND BelID = 2
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeLieferterminAusVorbeleg smallint
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeWkzAusVorbeleg smallint
+GO
+UPDATE ELBELORVKBelegarten SET USER_UebernahmeLieferterminAusVorbeleg = -1, USER_UebernahmeWkzAusVorbeleg = -1 WHERE Kennzeichen = 'VVL'
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
+VALUES ('VKBelegart', 'USER_UebernahmeLieferterminAusVorbeleg', 2, 'Liefertermin aus Vorbeleg', 2, -1, 0, 0, 0),
+       ('VKBelegart', 'USER_UebernahmeWkzAusVorbeleg', 2, 'Währung aus Vorbeleg', 2, -1, 0, 0, 0)
+GO
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250207301, 0, '*', '4')
+GO
