@@ -2193,3 +2193,31 @@ GO
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO
+-- 048/049 (Belegsteuerung): accessory links of an article (purchase accessory lines) and their quantity/price tiers
+CREATE TABLE ELBELORArtikelZubehoer (
+    ZubehoerID int NOT NULL,
+    Mandant smallint NOT NULL,
+    UrsprungsArt smallint NULL,
+    Ursprungsnummer varchar(50) NULL,
+    UrsprungsAuspraegungID int NULL,
+    ZubehoerArt smallint NULL,
+    Zubehoernummer varchar(50) NULL,
+    ZubehoerAuspraegungID int NULL,
+    Automatisch smallint NOT NULL DEFAULT 0,
+    Mengenberechnung smallint NULL,
+    MengenFaktor decimal(18,6) NULL,
+    Basismengeneinheit varchar(20) NULL,
+    Preisgrundlagen smallint NULL,
+    ManuellerPreis decimal(18,6) NULL,
+    PreislisteID int NOT NULL DEFAULT 0,
+    PRIMARY KEY (Mandant, ZubehoerID)
+)
+GO
+CREATE TABLE ELBELORArtikelZubehoerStaffel (
+    ZubehoerID int NOT NULL,
+    Mandant smallint NOT NULL,
+    Staffelart smallint NOT NULL DEFAULT 0,
+    UrsprungMengePreis decimal(18,6) NOT NULL,
+    ZubehoerMenge decimal(18,6) NULL
+)
+GO

@@ -47,3 +47,43 @@ VALUES ('VKBelegart', 'USER_UebernahmeLieferterminAusVorbeleg', 2, 'Liefertermin
 GO
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250207301, 0, '*', '4')
 GO
+-- BST-02: a purchase order (EK BelID 1, A-100 x 48) whose article heads an accessory group (user field USER_ZubehoerKennung
+-- 1024) with one automatic accessory: K-1 (carton), one per started 12 pieces (factor 1/12, rounded up), manual price 0.40.
+INSERT INTO ELBELOREKVorgaenge (Mandant, VorID, Matchcode, Empfaenger, GGErfuellt) VALUES (1, 7, 'Maier Schrauben', 'K200', 0)
+GO
+INSERT INTO ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, Bearbeiter, WKz, SaveStatus)
+VALUES (1, 1, 'EEB', 7001, '2026-12-02', 2026, 2026012, 'K200', 7, 'sa', 'EUR', 2)
+GO
+INSERT INTO ELBELOREKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 1, 7)
+GO
+INSERT INTO ELBELOREKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis)
+VALUES (1, 1, 301, 71, '1', 1, 'A-100', 0, 'Schraube M8', 'Stk', 48, 48, 0.25, 12)
+GO
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Basismengeneinheit, DezimalstellenBasis, Verkaufsmengeneinheit, DezimalstellenVK, UmrechnungsfaktorVK, Lagermengeneinheit, UmrechnungsFaktorLME, Aktiv)
+VALUES ('K-1', 1, 'Karton 12er', 'Stk', 0, 'Stk', 0, 1, 'Stk', 1, -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, HatZubehoer) VALUES ('K-1', 1, 0, 0)
+GO
+UPDATE ELBELORArtikelVarianten SET HatZubehoer = -1 WHERE Mandant = 1 AND Artikelnummer = 'A-100'
+GO
+INSERT INTO ELBELORArtikelZubehoer (ZubehoerID, Mandant, UrsprungsArt, Ursprungsnummer, UrsprungsAuspraegungID, ZubehoerArt, Zubehoernummer, ZubehoerAuspraegungID, Automatisch, Mengenberechnung, MengenFaktor, Basismengeneinheit, Preisgrundlagen, ManuellerPreis, PreislisteID)
+VALUES (1, 1, 0, 'A-100', 0, 0, 'K-1', 0, -1, 2, 0.0833333, 'Stk', 1, 0.40, 0)
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_AutoZubehoer smallint
+GO
+UPDATE ELBELOREKBelegarten SET USER_AutoZubehoer = -1 WHERE Kennzeichen = 'EEB'
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('EKBelegart', 'USER_AutoZubehoer', 2, 'Zubehör automatisch', 2, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_UrsprungsID int
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerKennung smallint
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerText varchar(255)
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextHTML varchar(255)
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextRTF varchar(255)
+GO
+UPDATE ELBELOREKBelegePositionen SET USER_UrsprungsID = 301, USER_ZubehoerKennung = 1024, USER_ZubehoerText = '', USER_ZubehoerTextHTML = '', USER_ZubehoerTextRTF = '' WHERE Mandant = 1 AND BelPosID = 301
+GO

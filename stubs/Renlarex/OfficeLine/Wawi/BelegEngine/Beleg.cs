@@ -162,6 +162,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool IstVorverkaufsbeleg { get; set; }
         public int VKUrsprungsHandleTemporaer { get; set; }
 
+        /// <summary>A new temporary origin handle (negative, below every one in the document) in VKUrsprungsHandleTemporaer;
+        /// the engine calls it privately, 048 through reflection.</summary>
+        private void VKNewTempUrsprungsHandle()
+            => VKUrsprungsHandleTemporaer = Math.Min(Math.Min(0, VKUrsprungsHandleTemporaer), Positionen.Select(p => p.VKUrsprungsHandle).DefaultIfEmpty(0).Min()) - 1;
+
         /// <summary>The number for a new position of the type at <paramref name="reihenfolge"/>: one more than the highest number so far.</summary>
         public string GetNextPositionnumber(Positionstyp positionstyp, int reihenfolge, bool einfuegen)
             => (Positionen.Select(p => int.TryParse(p.Positionsnummer, out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString(CultureInfo.InvariantCulture);

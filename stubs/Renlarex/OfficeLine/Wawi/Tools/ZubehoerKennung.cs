@@ -18,6 +18,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         NoZubehoer = Keine,
         Zubehoer = 16,
         ZubehoerAnlageaufnahme = 1024,
-        Gruppe = 2048
+        // the main article that heads its accessory group
+        Gruppe = ZubehoerAnlageaufnahme
     }
 }
