@@ -8,6 +8,15 @@ namespace Renlarex.Core.Data
     {
         public DataActionResultStatus Status { get; set; }
         public List<DataActionResultMessage> Messages { get; set; } = new List<DataActionResultMessage>();
+
+        public static DataActionResult<T> Succeeded<T>(T data) => new DataActionResult<T> { Status = DataActionResultStatus.Ok, Data = data };
+
+        public static DataActionResult<T> ServerError<T>(System.Exception ex)
+        {
+            var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = ex.Message, StackTrace = ex.StackTrace });
+            return r;
+        }
     }
 
     public class DataActionResult<T> : DataActionResult

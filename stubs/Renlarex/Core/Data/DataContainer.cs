@@ -30,6 +30,7 @@ namespace Renlarex.Core.Data
         public IEnumerable<KeyValuePair<string, object>> FieldEntries => _fields;
         public string KeyValue { get; set; }
         public string UuidValue { get; set; }
+        public string VersionStamp { get; set; }
         public DateTime? LastUpdated { get; set; }
         public DataContainerState State { get; set; }
 
@@ -51,5 +52,7 @@ namespace Renlarex.Core.Data
         public object GetChild(string name) => _children.TryGetValue(name, out var c) ? c : null;
         public T GetChild<T>(string name) where T : class => GetChild(name) as T;
         public void SetChild(object child, string name) => _children[name] = child;
+        public void SetChild<T>(T child, string name) => _children[name] = child;
+        public void RemoveChild(string name) => _children.Remove(name);
     }
 }

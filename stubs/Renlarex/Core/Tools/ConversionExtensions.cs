@@ -7,6 +7,10 @@ namespace Renlarex.Core.Tools
         public static int ToInt32(this object value) => ConversionHelper.ToInt32(value);
         public static short ToInt16(this object value) => ConversionHelper.ToInt16(value);
         /// <summary>The value as text (null gives an empty string); <paramref name="trim"/> trims it.</summary>
+        /// <summary>The value as a number; <paramref name="nullAsZero"/>: null/empty gives 0 (the stand-in always does).</summary>
+        /// <summary>Commercial rounding to <paramref name="nks"/> decimals.</summary>
+        public static decimal Round(this decimal value, short nks) => System.Math.Round(value, nks, System.MidpointRounding.AwayFromZero);
+        public static decimal ToDecimal(this object value, bool nullAsZero) => ConversionHelper.ToDecimal(value);
         public static string ToString(this object value, bool trim) => trim ? ConversionHelper.ToString(value).Trim() : ConversionHelper.ToString(value);
         public static bool ToBoolean(this object value) => ConversionHelper.ToBoolean(value);
         public static int ToInt32(this string value) => ConversionHelper.ToInt32(value);

@@ -12,6 +12,11 @@ namespace Renlarex.OfficeLine.Data.Entities
         Basismenge = Basismengenart,
         Handelsmenge = Handelsmengenart,
         Verpackungsmenge = Verpackungsmengenart,
-        Alle = -1
+        Alle = -1,
+        // names of the trade kits (115)
+        Artikelmengeart_Unbekannt = Alle,
+        Artikelmengeart_Basiseinheit = Basismengenart,
+        Artikelmengeart_Handelseinheit = Handelsmengenart,
+        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart
     }
 }

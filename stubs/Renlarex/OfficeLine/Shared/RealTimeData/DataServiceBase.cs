@@ -23,6 +23,9 @@ namespace Renlarex.OfficeLine.Shared.RealTimeData
 
         public virtual void PrepareMetadata(DataObjectBase rawMetadata) { }
 
+        /// <summary>The parts of a composite record key as the host joins them ("|" between the parts).</summary>
+        protected static string[] DecodeKeys(string key) => (key ?? string.Empty).Split('|');
+
         public virtual DataActionResult<DataContainer> GetItem(DataActionRequest request) => NotSupported<DataContainer>();
         public virtual DataActionResult<DataContainerSet> GetList(DataActionRequest request) => NotSupported<DataContainerSet>();
         public virtual DataActionResult<DataContainer> GetTemplate(DataActionRequest request)

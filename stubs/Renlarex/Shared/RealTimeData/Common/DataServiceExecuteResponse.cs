@@ -5,5 +5,13 @@ namespace Renlarex.Shared.RealTimeData.Common
 {
     public class DataServiceExecuteResponse : DataActionResult<DataContainer>
     {
+        public static DataServiceExecuteResponse SuccessResponse(DataContainer data) => new DataServiceExecuteResponse { Status = DataActionResultStatus.Ok, Data = data };
+
+        public static DataServiceExecuteResponse ErrorResponse(System.Exception ex)
+        {
+            var r = new DataServiceExecuteResponse { Status = DataActionResultStatus.Error };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = ex.Message, StackTrace = ex.StackTrace });
+            return r;
+        }
     }
 }

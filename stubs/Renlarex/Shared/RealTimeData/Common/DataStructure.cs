@@ -4,9 +4,11 @@ using System.Collections.Generic;
 
 namespace Renlarex.Shared.RealTimeData.Common
 {
-    public class DataStructure
+    public class DataStructure : DataObjectBase
     {
-        public string Name { get; set; }
+        public string PrimaryKeyField1 { get; set; }
+        public string PrimaryKeyField2 { get; set; }
+        public string PrimaryKeyField3 { get; set; }
         public List<DataStructureField> Fields { get; set; } = new List<DataStructureField>();
     }
 }

@@ -15,5 +15,15 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short? Nachweispflicht { get; set; }
         public short NachweispflichtValue => Nachweispflicht.GetValueOrDefault();
         public string Entnahmeverfahren { get; set; }
+        public string Bezeichnung1 { get; set; }
+        public string Bezeichnung2 { get; set; }
+        public string Basismengeneinheit { get; set; }
+        public string BasismengeneinheitValue => Basismengeneinheit ?? string.Empty;
+        public short? DezimalstellenBasis { get; set; }
+        public short DezimalstellenBasisValue => DezimalstellenBasis.GetValueOrDefault();
+        public short? PreiseinheitVK { get; set; }
+        public short PreiseinheitVKValue => PreiseinheitVK ?? 1;
+        /// <summary>Decimals of the article's prices (the company default of 2; 255 = none set).</summary>
+        public short DezimalstellenPreis { get; set; } = 2;
     }
 }
