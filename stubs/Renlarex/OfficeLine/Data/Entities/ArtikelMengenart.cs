@@ -7,6 +7,16 @@ namespace Renlarex.OfficeLine.Data.Entities
         Basismengenart = 0,
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
-        Lagermengenart = 3
+        Lagermengenart = 3,
+        // names used by the price entry (057) and trade kits (048); Alle: a price valid for every kind
+        Basismenge = Basismengenart,
+        Handelsmenge = Handelsmengenart,
+        Verpackungsmenge = Verpackungsmengenart,
+        Alle = -1,
+        // names of the trade kits (115)
+        Artikelmengeart_Unbekannt = Alle,
+        Artikelmengeart_Basiseinheit = Basismengenart,
+        Artikelmengeart_Handelseinheit = Handelsmengenart,
+        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart
     }
 }

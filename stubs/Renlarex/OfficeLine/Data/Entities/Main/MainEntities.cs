@@ -27,9 +27,11 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
+            VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
+        public EntityTable<VariantenAnzeigeTexteItem> VariantenAnzeigeTexte { get; }
         public ArtikelStuecklisteRepository ArtikelStueckliste { get; }
         public EntityTable<IVBelegeItem> IVBelege { get; }
         public IVBelegePositionenRepository IVBelegePositionen { get; }
