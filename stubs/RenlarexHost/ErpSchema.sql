@@ -1324,25 +1324,17 @@ ALTER TABLE ELBELORVKBelegePositionen ADD Position varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Positionstyp smallint NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
-GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung1 varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Mengeneinheit varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Menge decimal(21,8) NULL
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
-GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Einzelpreis decimal(21,8) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Gesamtpreis decimal(21,8) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD ReferenzBelPosID int NULL
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD IstErledigt smallint NULL
 GO
@@ -1545,8 +1537,6 @@ CREATE TABLE ELBELORDispoStapelPositionen (
     Kostentraeger varchar(255) NULL,
     PRIMARY KEY (Mandant, ID)
 )
-GO
-CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
 GO
 CREATE VIEW KHKEKBelegePositionen AS SELECT * FROM ELBELOREKBelegePositionen
 GO
@@ -1949,6 +1939,27 @@ CREATE TABLE USysUserPreferences (
     Wert varchar(max) NULL,
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
+GO
+-- 011 belnetorOfficeLineIntegration: bills of resources of production (variants).
+CREATE TABLE ELBELORPpsRessourcenKopf (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    Variante varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    [Status] varchar(1) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    DimText varchar(255) NULL,
+    Zeichnungsnummer varchar(255) NULL,
+    Memo varchar(max) NULL,
+    LosVon decimal(21,8) NULL,
+    LosBis decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungID)
+)
+GO
+-- 011: the user's e-mail address (sender of BasicFunctions.SendMail when none is given).
+ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
 GO
 
 -- 188 RenlarexOfficeLinePpsRueckmeldun (production feedback engine) and its host stand-ins (stock bookings, shift calendar)

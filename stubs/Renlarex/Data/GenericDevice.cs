@@ -364,8 +364,6 @@ namespace Renlarex.OfficeLine.Data
 
         /// <summary>The value, or <paramref name="defaultValue"/> when there is no row or it is NULL.</summary>
         public object GetValue(string field, string table, string where, object defaultValue) => GetValue(field, table, where) ?? defaultValue;
-        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where, defaultValue));
-        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where, defaultValue));
 
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 
@@ -384,6 +382,8 @@ namespace Renlarex.OfficeLine.Data
         public DateTime GetDateTime(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where));
 
         // With a default: the value when no row (or NULL) is found.
+        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where) ?? defaultValue);
+        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where) ?? defaultValue);
         public short GetInt16(string field, string table, string where, short defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where) ?? defaultValue);
         public bool GetBoolean(string field, string table, string where, bool defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where) ?? defaultValue);
         public decimal GetDecimal(string field, string table, string where, decimal defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where) ?? defaultValue);

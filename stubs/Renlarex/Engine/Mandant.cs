@@ -184,58 +184,6 @@ namespace Renlarex.OfficeLine.Engine
             "UserName = " + Sql(Name) + " AND Application = " + Sql(application) + " AND Section = " + Sql(section) + " AND Form = " + Sql(form ?? string.Empty) + " AND Name = " + Sql(name);
     }
 
-    /// <summary>Progress and status messages of a running job: the stand-in writes them to the console.</summary>
-    public class Message
-    {
-        public static readonly List<string> Log = new List<string>();
-        public int MeterValue { get; private set; }
-        public string MeterText { get; private set; }
-        public string Status { get; private set; }
-
-        private static void Write(string line)
-        {
-            lock (Log) Log.Add(line);
-            Console.WriteLine(line);
-        }
-
-        public void DoMeterInit(string text) => DoMeterInit(text, 0);
-        public void DoMeterInit(string text, int max)
-        {
-            MeterText = text;
-            MeterValue = 0;
-            Write("[meter] " + text);
-        }
-        public void DoMeterUpdate() => DoMeterUpdate(null);
-        public void DoMeterUpdate(string text)
-        {
-            MeterValue++;
-            Write("[meter " + MeterValue + "] " + (text ?? MeterText));
-        }
-        public void DoMeterRemove()
-        {
-            Write("[meter done] " + MeterText);
-            MeterText = null;
-        }
-        public void DoStatusSet(string text)
-        {
-            Status = text;
-            Write("[status] " + text);
-        }
-        public void DoStatusReset() => Status = null;
-
-        /// <summary>Questions of an engine object go to the MessageBox handlers; unanswered, a question gets the given
-        /// default answer. Every question is written to the console.</summary>
-        public event EventHandler<Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs> MessageBox;
-
-        public short DoMessageBox(int messageNumber, string text, short defaultResult)
-        {
-            var e = new Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs(messageNumber, text) { Result = defaultResult };
-            MessageBox?.Invoke(this, e);
-            Write("[message " + messageNumber + "] " + text + " -> " + e.Result);
-            return e.Result;
-        }
-    }
-
     public class GarritixContextEngine : IGarritixContext
     {
         /// <summary>A context whose list id and company are set when it is fired (Mandant.ExecuteGARRITIX).</summary>
