@@ -15,7 +15,8 @@ namespace Renlarex.Core.MultiUser
         NoWait = 4,
         UseIt = 5,
         Write = Exclusive,
-        LockWait = Wait
+        LockWait = Wait,
+        SingleUserAccess = Exclusive
     }
 
     public class Semaphore : IDisposable

@@ -367,6 +367,7 @@ namespace Renlarex.OfficeLine.Data
 
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 
+        public int RowCount(string table, string where) => RowCount("*", table, where);
         public int RowCount(string field, string table, string where)
         {
             var sb = new StringBuilder("SELECT COUNT(").Append(string.IsNullOrWhiteSpace(field) ? "*" : field).Append(") FROM ").Append(table);

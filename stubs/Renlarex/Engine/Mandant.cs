@@ -121,6 +121,8 @@ namespace Renlarex.OfficeLine.Engine
         public PropertyManager PropertyManager { get; }
         public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
         public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));
+        public KontenManager KontenManager => new KontenManager(this);
+        public FestkontenManager FestkontenManager => new FestkontenManager(this);
         private PeriodenManager _periodenManager;
         private WaehrungsManager _waehrungsManager;
 

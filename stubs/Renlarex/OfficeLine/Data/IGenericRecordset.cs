@@ -32,6 +32,8 @@ namespace Renlarex.OfficeLine.Data
         void MoveLast();
         void Update();
         void Close();
+        void AddNew();
+        void Delete();
     }
 
     internal sealed class GenericRecordset : IGenericRecordset, IGenericReader
@@ -106,11 +108,62 @@ namespace Renlarex.OfficeLine.Data
         public void Close() => State = GenericRecordsetState.Closed;
         public void Dispose() => Close();
 
-        /// <summary>Writes the changed fields of the current row to the table of the query.</summary>
+        /// <summary>A new empty row at the end, made current; Update inserts it with the fields set.</summary>
+        public void AddNew()
+        {
+            _rows.Add(new object[_names.Count]);
+            _original.Add(null);
+            _pos = _rows.Count - 1;
+            _changed.Clear();
+        }
+
+        /// <summary>Deletes the current row from the table of the query (matched by the values it was read with).</summary>
+        public void Delete()
+        {
+            if (_table == null || _conn == null) throw new InvalidOperationException("The recordset has no table to delete from.");
+            var original = _original[_pos];
+            if (original != null)
+            {
+                var cmd = _conn.NewCommand(null);
+                var where = new List<string>();
+                for (var i = 0; i < _names.Count; i++)
+                {
+                    if (original[i] == null || original[i] is DBNull) { where.Add(_names[i] + " IS NULL"); continue; }
+                    where.Add(_names[i] + " = @p" + i);
+                    GenericDevice.AddParameter(cmd, "p" + i, original[i]);
+                }
+                cmd.CommandText = "DELETE FROM " + _table + " WHERE " + string.Join(" AND ", where);
+                cmd.ExecuteNonQuery();
+            }
+            _rows.RemoveAt(_pos);
+            _original.RemoveAt(_pos);
+            _changed.Clear();
+        }
+
+        /// <summary>Writes the changed fields of the current row to the table of the query (a row made by AddNew is
+        /// inserted).</summary>
         public void Update()
         {
             if (_changed.Count == 0) return;
             if (_table == null || _conn == null) throw new InvalidOperationException("The recordset has no table to update.");
+            if (_original[_pos] == null)
+            {
+                var ins = _conn.NewCommand(null);
+                var cols = new List<string>();
+                var vals = new List<string>();
+                var k = 0;
+                foreach (var kv in _changed)
+                {
+                    cols.Add(kv.Key);
+                    vals.Add("@p" + k);
+                    GenericDevice.AddParameter(ins, "p" + k++, kv.Value);
+                }
+                ins.CommandText = "INSERT INTO " + _table + " (" + string.Join(", ", cols) + ") VALUES (" + string.Join(", ", vals) + ")";
+                ins.ExecuteNonQuery();
+                _original[_pos] = (object[])_rows[_pos].Clone();
+                _changed.Clear();
+                return;
+            }
             var cmd = _conn.NewCommand(null);
             var set = new List<string>();
             var where = new List<string>();

@@ -44,6 +44,8 @@ namespace Renlarex.OfficeLine.Wawi.Basic
             Write("[status] " + text);
         }
         public void DoStatusReset() => Status = null;
+        /// <summary>A message shown to the user (no answer).</summary>
+        public void DoMessageBoxText(string text) => Write("[message] " + text);
 
         /// <summary>A question of the engine: the MessageBox handlers may answer it (Result, a MsgBoxResult value);
         /// unanswered it gets <paramref name="defaultResult"/>. The question and its answer are written like the

@@ -159,6 +159,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        /// <summary>Saved positions removed from the document (deleted on save).</summary>
+        public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();
 
         private IDbCommand Command(string sql, params object[] nameValues)

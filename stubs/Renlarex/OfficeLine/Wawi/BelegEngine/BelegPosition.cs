@@ -182,6 +182,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short ChargenPflicht { get; set; }
         public string Entnahmeverfahren { get; set; } = string.Empty;
         public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
+        public string Kostenstelle { get; set; } = string.Empty;
+        public string Kostentraeger { get; set; } = string.Empty;
         public bool HatChargenPflicht { get; set; }
         public bool HatLagerplatzzuordnung { get; set; }
         public bool HatSeriennummernPflicht { get; set; }
