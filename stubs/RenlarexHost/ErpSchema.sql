@@ -2214,3 +2214,103 @@ GO
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO
+
+-- 135/127 belnetor.OfficeLine.Wawi.Verleihung (rental): user fields of articles, document types, documents and
+-- positions; the accounting tables the booking automat stand-in (Pelriro.Buchungsautomat) and the account managers use
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstVerleihartikel smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerleihungPartiepflicht smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_VerleihBewegungsartKennung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_VerleihBewegungsartKennung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_VerleihJobID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_VerleihJobID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_VerleihBuchungID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_VerleihBuchungID int NULL
+GO
+CREATE TABLE ELBELORBuchungssitzungen (
+    Mandant smallint NOT NULL,
+    Handle int NOT NULL,
+    Periode int NULL,
+    Bezeichnung varchar(255) NULL,
+    Datum datetime NULL,
+    Journal smallint NULL,
+    Benutzer varchar(255) NULL,
+    IstOffen smallint NULL,
+    PRIMARY KEY (Mandant, Handle)
+)
+GO
+CREATE TABLE ELBELORBuchungsjournal (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    SitzungsHandle int NULL,
+    Journal smallint NULL,
+    Periode int NULL,
+    BelegDatum datetime NULL,
+    BuchungsDatum datetime NULL,
+    BelegNummer varchar(255) NULL,
+    BuchungsText varchar(255) NULL,
+    KontoSoll varchar(255) NULL,
+    KontoHaben varchar(255) NULL,
+    Betrag decimal(21,8) NULL,
+    BetragEW decimal(21,8) NULL,
+    Attribut int NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+CREATE TABLE ELBELORKostenbuchungen (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Kostenstelle varchar(255) NULL,
+    Kostentraeger varchar(255) NULL,
+    Betrag decimal(21,8) NULL,
+    BetragEW decimal(21,8) NULL
+)
+GO
+CREATE TABLE ELBELOROffenePosten (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    OPNummer varchar(255) NULL,
+    Kto varchar(255) NULL,
+    KontoTyp smallint NULL,
+    Betrag decimal(21,8) NULL,
+    Datum datetime NULL
+)
+GO
+CREATE TABLE ELBELORFestkonten (
+    Mandant smallint NOT NULL,
+    Typ smallint NOT NULL,
+    AbPeriode int NOT NULL,
+    Kto varchar(255) NULL,
+    PRIMARY KEY (Mandant, Typ, AbPeriode)
+)
+GO
+CREATE TABLE ELBELORSachkonten (
+    Mandant smallint NOT NULL,
+    Kto varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    KtoArt varchar(255) NULL,
+    Preset varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kto)
+)
+GO
+CREATE TABLE ELBELORKostenstellen (
+    Mandant smallint NOT NULL,
+    Kostenstelle varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kostenstelle)
+)
+GO
+CREATE TABLE ELBELORKostentraeger (
+    Mandant smallint NOT NULL,
+    Kostentraeger varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kostentraeger)
+)
+GO
