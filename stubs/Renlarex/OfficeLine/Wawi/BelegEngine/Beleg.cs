@@ -544,6 +544,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Referenzzeichen { get; set; } = string.Empty;
         public BelegSteuerCollection Steuern { get; set; } = new BelegSteuerCollection();
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
+        /// <summary>UserProperty(name) (VB): the value of a user field of the document.</summary>
+        public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
         public string VKAbladestelle { get; set; } = string.Empty;
         public decimal VKGewicht { get; set; }
         public decimal VKGewichtDifferenzbeleg { get; set; }

@@ -150,6 +150,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void RefreshMittlererEKPreis() { }
 
         public object get_UserDefinedProperty(string name) => UserProperties[name]?.Value;
+        /// <summary>UserDefinedProperty(name) (VB): the value of a user field of the position.</summary>
+        public UserPropertyAccessor UserDefinedProperty => new UserPropertyAccessor(UserProperties);
 
         public void SetUserDefinedProperty(string name, object value) => set_UserProperty(name, value);
 

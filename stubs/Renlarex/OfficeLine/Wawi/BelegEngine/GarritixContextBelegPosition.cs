@@ -11,5 +11,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public GarritixContextBelegPosition(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, BelegPosition position) : base(mandant, listId) { BelegPosition = position; }
 
         public BelegPosition BelegPosition { get; }
+        /// <summary>The document of the position.</summary>
+        public Beleg Beleg => BelegPosition?.Parent;
     }
 }
