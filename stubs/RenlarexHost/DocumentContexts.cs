@@ -44,15 +44,24 @@ namespace RenlarexHost
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
                 case L.VKBelegPositionClone:
                 case L.VKBelegPositionCopyValues:
+                case L.PositionsKopieren_VK_rechterlinker:
+                case L.PositionsKopieren_VK_rechterOrderer:
+                case L.PositionsKopieren_EK_rechterlinker:
+                case L.PositionsKopieren_EK_rechterOrderer:
                     var copy = pos == null ? null : new BelegPosition(beleg) { Positionstyp = pos.Positionstyp, Artikelnummer = pos.Artikelnummer, AuspraegungsHandle = pos.AuspraegungsHandle, Bezeichnung1 = pos.Bezeichnung1, Mengeneinheit = pos.Mengeneinheit, Menge = pos.Menge, MengeBasis = pos.MengeBasis, Einzelpreis = pos.Einzelpreis };
                     if (copy != null) beleg.Positionen.Add(copy);
                     return new GarritixContextBelegPositionCopy(man, id, pos, copy);
+                case L.VK_POS_Zeile_Neu:
+                case L.POS_NEU_EK_Zeile:
                 case L.VKBelegPositionLoadForTransform:
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
+                case L.VerkaufBelegToLieferschein:
+                case L.BelegeVkToLs:
+                    return new GarritixContextBelegTransform(man, id, beleg, 0);
                 case L.VKBelegProxyServiceCall:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc) ? sc : string.Empty);
                 case L.VKBelegPositionProxyBelegPositionToContainerPosition:

@@ -9,6 +9,8 @@ namespace Renlarex.Core.Tools
         public static string ReplaceString(string text, params object[] args)
         {
             if (text == null) return string.Empty;
+            // ReplaceString(text, value, "$n"): the value for the named token
+            if (args.Length == 2 && args[1] is string token && token.StartsWith("$", StringComparison.Ordinal)) return text.Replace(token, Convert.ToString(args[0]));
             for (int i = args.Length - 1; i >= 0; i--)
             {
                 var a = Convert.ToString(args[i]);
