@@ -34,6 +34,22 @@ namespace RenlarexHost
             if (pos != null && args.ContainsKey("Position")) pos.Bag.ShortValues["IsSelected"] = -1;
             var container = new DataContainer();
             foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) container.Fill(kv.Key.Substring(10), kv.Value);
+            if (name.StartsWith("PrintVK", StringComparison.Ordinal) || name.StartsWith("PrintEK", StringComparison.Ordinal))
+            {
+                // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO
+                // stand-in), the document and the position
+                var mode = name.Substring(5, 2);
+                var print = new GarritixContextEngine(man, id);
+                if (args.TryGetValue("PrintDataBase", out var file))
+                {
+                    var engine = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("DAO.DBEngine", false)).FirstOrDefault(t => t != null)
+                                 ?? throw new ArgumentException("PrintDataBase needs the DAO stand-in (stubs/DAO) beside the plug-in");
+                    print.Bag.ObjectValues["Print" + mode + "DataBase"] = engine.GetMethod("OpenDatabase").Invoke(Activator.CreateInstance(engine), new object[] { file, null, null, null });
+                }
+                print.Bag.ObjectValues["Print" + mode + "Beleg"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg);
+                if (pos != null) print.Bag.ObjectValues["Print" + mode + "Position"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBelegPosition(pos);
+                return print;
+            }
             switch (id)
             {
                 case L.VKBelegLoad:

@@ -270,6 +270,11 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             PrintVKInitTables = 263,
             PrintVKTextPos = 264,
             PrintVKUpdateTables = 265,
+            // print lists of the rental add-in (127), matched by name
+            PrintVKFusstext = 1001,
+            PrintEKFusstext = 1002,
+            PrintEKBelegKopf = 1003,
+            PrintEKArtikelpos = 1004,
             ProduktionsauftragPositionCopyValuesAfter = 266,
             ProduktionsauftragPositionDeleteAfter = 267,
             ProduktionsauftragPositionLoadAfter = 268,

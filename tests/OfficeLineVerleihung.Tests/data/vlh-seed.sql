@@ -51,3 +51,13 @@ GO
 INSERT INTO abaVerleihbuchungenJobs (Mandant, Job, Erfassungsdatum, Bewegungsdatum, BewegungsartKennung, Memo, Benutzer, Referenz, JobKomplement, IstIntern)
 VALUES (1, 500, '2026-12-18', '2026-12-18', 1, 'Ausgabe LS 4711', 'sa', 'LS 4711', 0, 0)
 GO
+-- rental stock of D10000 and the load carrier of the article (print preparation)
+DELETE FROM abaVerleihbestaende WHERE Mandant = 1 AND Empfaenger = 'D10000'
+GO
+INSERT INTO abaVerleihbestaende (Mandant, Empfaenger, Artikelnummer, Bestand, LetzteBewegung, Seriennummern, Chargen, Partie)
+VALUES (1, 'D10000', 'LT-EURO', 12, '2026-12-01', 0, 0, 0)
+GO
+DELETE FROM abaLadungstraeger WHERE Mandant = 1 AND Ladungstraeger = 'EURO'
+GO
+INSERT INTO abaLadungstraeger (Mandant, Ladungstraeger, Bezeichnung, Artikelnummer, Typ) VALUES (1, 'EURO', 'Europalette 1200x800', 'LT-EURO', 0)
+GO
