@@ -32,4 +32,14 @@ Public Class abaEnum
         Auto = 4
     End Enum
 
+    ''' <summary>Release state of batches, pallets and serial numbers (180 ISollCharge.FreigabeStatus); the numbers that
+    ''' belnetor.Shared.FreigabeStatus (109) and the MdeNext data (122) store for the same states.</summary>
+    Public Enum abaFREIGABE_STATUS As Short
+        UNBEKANNT = 0
+        GESPERRT = 1
+        UNBEPROBT = 2
+        FREIGEGEBEN = 3
+        SONDERFREIGABE = 4
+    End Enum
+
 End Class
