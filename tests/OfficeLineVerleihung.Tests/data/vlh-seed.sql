@@ -61,3 +61,19 @@ DELETE FROM abaLadungstraeger WHERE Mandant = 1 AND Ladungstraeger = 'EURO'
 GO
 INSERT INTO abaLadungstraeger (Mandant, Ladungstraeger, Bezeichnung, Artikelnummer, Typ) VALUES (1, 'EURO', 'Europalette 1200x800', 'LT-EURO', 0)
 GO
+-- delivery note 7002 whose rental job 501 was booked (one movement of 4 in D10000's rental stock)
+DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 7002
+GO
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, WKz, USER_VerleihJobID)
+VALUES (1, 7002, 'VLS', 4712, '2026-12-18', 2026, 2026012, 'D10000', 'EUR', 501)
+GO
+DELETE FROM abaVerleihbuchungenJobs WHERE Mandant = 1 AND Job = 501
+GO
+INSERT INTO abaVerleihbuchungenJobs (Mandant, Job, Erfassungsdatum, Bewegungsdatum, BewegungsartKennung, Memo, Benutzer, Referenz, JobKomplement, IstIntern)
+VALUES (1, 501, '2026-12-18', '2026-12-18', 1, 'Ausgabe LS 4712', 'sa', '4712', 0, 0)
+GO
+DELETE FROM abaVerleihbuchungen WHERE Mandant = 1 AND ID = 9001
+GO
+INSERT INTO abaVerleihbuchungen (Mandant, ID, Job, Artikelnummer, Empfaenger, MengeBasis, BestandBasis, Seriennummern, Chargen, Partie, Meldung, Wirkung, Status, MittlererEK)
+VALUES (1, 9001, 501, 'LT-EURO', 'D10000', 4, 8, 0, 0, 0, '', 1, 0, 0)
+GO

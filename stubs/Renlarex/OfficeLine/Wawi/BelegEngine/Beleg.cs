@@ -248,6 +248,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
+                for (int i = 0; i < r.FieldCount; i++)
+                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        UserProperty[r.GetName(i)] = r.IsDBNull(i) ? null : r.GetValue(i);
             }
             Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle, VorID = VorgangsHandle };
             Vorgaenge.Clear();
