@@ -34,6 +34,22 @@ namespace RenlarexHost
             if (pos != null && args.ContainsKey("Position")) pos.Bag.ShortValues["IsSelected"] = -1;
             var container = new DataContainer();
             foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) container.Fill(kv.Key.Substring(10), kv.Value);
+            if (name.StartsWith("PrintVK", StringComparison.Ordinal) || name.StartsWith("PrintEK", StringComparison.Ordinal))
+            {
+                // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO
+                // stand-in), the document and the position
+                var mode = name.Substring(5, 2);
+                var print = new GarritixContextEngine(man, id);
+                if (args.TryGetValue("PrintDataBase", out var file))
+                {
+                    var engine = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("DAO.DBEngine", false)).FirstOrDefault(t => t != null)
+                                 ?? throw new ArgumentException("PrintDataBase needs the DAO stand-in (stubs/DAO) beside the plug-in");
+                    print.Bag.ObjectValues["Print" + mode + "DataBase"] = engine.GetMethod("OpenDatabase").Invoke(Activator.CreateInstance(engine), new object[] { file, null, null, null });
+                }
+                print.Bag.ObjectValues["Print" + mode + "Beleg"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg);
+                if (pos != null) print.Bag.ObjectValues["Print" + mode + "Position"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBelegPosition(pos);
+                return print;
+            }
             switch (id)
             {
                 case L.VKBelegLoad:
@@ -44,15 +60,24 @@ namespace RenlarexHost
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
                 case L.VKBelegPositionClone:
                 case L.VKBelegPositionCopyValues:
+                case L.PositionsKopieren_VK_rechterlinker:
+                case L.PositionsKopieren_VK_rechterOrderer:
+                case L.PositionsKopieren_EK_rechterlinker:
+                case L.PositionsKopieren_EK_rechterOrderer:
                     var copy = pos == null ? null : new BelegPosition(beleg) { Positionstyp = pos.Positionstyp, Artikelnummer = pos.Artikelnummer, AuspraegungsHandle = pos.AuspraegungsHandle, Bezeichnung1 = pos.Bezeichnung1, Mengeneinheit = pos.Mengeneinheit, Menge = pos.Menge, MengeBasis = pos.MengeBasis, Einzelpreis = pos.Einzelpreis };
                     if (copy != null) beleg.Positionen.Add(copy);
                     return new GarritixContextBelegPositionCopy(man, id, pos, copy);
+                case L.VK_POS_Zeile_Neu:
+                case L.POS_NEU_EK_Zeile:
                 case L.VKBelegPositionLoadForTransform:
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
+                case L.VerkaufBelegToLieferschein:
+                case L.BelegeVkToLs:
+                    return new GarritixContextBelegTransform(man, id, beleg, 0);
                 case L.VKBelegProxyServiceCall:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc) ? sc : string.Empty);
                 case L.VKBelegPositionProxyBelegPositionToContainerPosition:

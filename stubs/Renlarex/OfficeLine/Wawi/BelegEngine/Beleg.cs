@@ -176,6 +176,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        /// <summary>Saved positions removed from the document (deleted on save).</summary>
+        public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();
 
         private IDbCommand Command(string sql, params object[] nameValues)
@@ -263,6 +265,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
+                for (int i = 0; i < r.FieldCount; i++)
+                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        UserProperty[r.GetName(i)] = r.IsDBNull(i) ? null : r.GetValue(i);
             }
             Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle, VorID = VorgangsHandle };
             Vorgaenge.Clear();
@@ -591,6 +596,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Referenzzeichen { get; set; } = string.Empty;
         public BelegSteuerCollection Steuern { get; set; } = new BelegSteuerCollection();
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
+        /// <summary>UserProperty(name) (VB): the value of a user field of the document.</summary>
+        public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
         public string VKAbladestelle { get; set; } = string.Empty;
         public decimal VKGewicht { get; set; }
         public decimal VKGewichtDifferenzbeleg { get; set; }

@@ -198,6 +198,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void RefreshMittlererEKPreis() { }
 
         public object get_UserDefinedProperty(string name) => UserProperties[name]?.Value;
+        /// <summary>UserDefinedProperty(name) (VB): the value of a user field of the position.</summary>
+        public UserPropertyAccessor UserDefinedProperty => new UserPropertyAccessor(UserProperties);
 
         public void SetUserDefinedProperty(string name, object value) => set_UserProperty(name, value);
 
@@ -230,6 +232,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short ChargenPflicht { get; set; }
         public string Entnahmeverfahren { get; set; } = string.Empty;
         public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
+        public string Kostenstelle { get; set; } = string.Empty;
+        public string Kostentraeger { get; set; } = string.Empty;
         public bool HatChargenPflicht { get; set; }
         public bool HatLagerplatzzuordnung { get; set; }
         public bool HatSeriennummernPflicht { get; set; }
