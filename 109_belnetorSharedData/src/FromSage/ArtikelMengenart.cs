@@ -37,6 +37,8 @@ namespace belnetor.Shared.FromSage
         Verkaufsmaßeinheit = Verkaufsmenge,
         Vertriebspackungsmaßeinheit = Verpackungsmenge,
         Lagermaßeinheit = Lagermenge,
-        Nichts = Undefined
+        Nichts = Undefined,
+        Artikelmengeart_Unbekannt = Undefined,
+        Artikelmengeart_Verpackungseinheit = Verpackungsmenge
     }
 }

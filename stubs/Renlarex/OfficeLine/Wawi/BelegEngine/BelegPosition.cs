@@ -242,8 +242,5 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int Preisquotient { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal VKRoherloes { get; set; }
-        public decimal Rabatt { get; set; }
-        /// <summary>Id of the framework contract the position is bound to (0: none).</summary>
-        public int RahmenvertragsHandle { get; set; }
     }
 }

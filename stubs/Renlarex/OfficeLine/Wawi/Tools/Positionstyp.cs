@@ -16,7 +16,6 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         LagerpositionBiotechnologie = 8,
         // names of the document control (048)
         Normal = Artikel,
-        Text = Textinformation,
         Freitext = 9,
         Lohn = 10
     }
