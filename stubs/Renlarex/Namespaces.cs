@@ -53,7 +53,6 @@ namespace Renlarex.Core.Tools.COMInteropHelper { internal static class Namespace
 namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.Info { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Log { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.LogHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.StrComparison { internal static class NamespaceMarker { } }

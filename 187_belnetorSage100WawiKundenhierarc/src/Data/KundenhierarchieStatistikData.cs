@@ -183,7 +183,7 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.Data
                 recordsourceClause += " AND KHKVKBelege.USER_intZentrale = @intZentrale";
             //Artikelgruppen Hierarchischer Key verwenden
             if (!string.IsNullOrWhiteSpace(clauseArtGrpSelect))
-                recordsourceClause += SqlStrings.ClauseAnd(recordsourceClause, clauseArtGrpSelect, true);
+                recordsourceClause = SqlStrings.ClauseAnd(recordsourceClause, clauseArtGrpSelect, true);
             else
             {
                 // Group range filters apply only when no hierarchical group clause is passed in.

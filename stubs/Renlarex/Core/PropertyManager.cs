@@ -10,6 +10,8 @@ namespace Renlarex.Core.Tools
         private readonly Mandant _man;
         public PropertyManager(Mandant man) { _man = man; }
 
+        public PropertyCollection PropertiesAllUsers => new PropertyCollection(this);
+
         public object GetValue(int id)
         {
             using (var cmd = _man.MainDevice.GenericConnection.Connection.CreateCommand())

@@ -87,6 +87,8 @@ namespace Renlarex.OfficeLine.Shared
 
         public void Clear() => _items.Clear();
 
+        public void ForEach(Action<ApplicationStateInfoItem> action) => _items.ForEach(action);
+
         public void AppendError(int number, string description, params object[] args)
             => AppendError(number, args == null || args.Length == 0 ? description : string.Format(description, args));
 

@@ -14,5 +14,13 @@ namespace Renlarex.Core.Tools
             var s = value == null || value is DBNull ? string.Empty : Convert.ToString(value, CultureInfo.InvariantCulture);
             return "'" + s.Replace("'", "''") + "'";
         }
+
+        /// <summary>The clause joined with AND to a further condition (bracketed when asked); either part alone when the other is empty.</summary>
+        public static string ClauseAnd(this string clause, string condition, bool bracket = false)
+        {
+            if (string.IsNullOrWhiteSpace(condition)) return clause ?? string.Empty;
+            var add = bracket ? "(" + condition + ")" : condition;
+            return string.IsNullOrWhiteSpace(clause) ? add : clause + " AND " + add;
+        }
     }
 }

@@ -71,6 +71,14 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             return list;
         }
 
+        /// <summary>The rows of the company (column Mandant), in key order.</summary>
+        public System.Collections.Generic.List<TItem> GetList(short mandant)
+        {
+            var clause = new QueryParameterList();
+            clause.AddClauseParameter("Mandant", mandant);
+            return GetList(clause);
+        }
+
         /// <summary>A new item (not yet saved) with its key set to the values, in key order.</summary>
         public TItem Create(params object[] keyValues)
         {

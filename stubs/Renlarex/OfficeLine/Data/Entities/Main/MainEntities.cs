@@ -20,6 +20,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             EKBelege = new EntityTable<EKBelegeItem>(device, "KHKEKBelege", "Mandant", "BelID");
             VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
             EKBelegarten = new EntityTable<EKBelegartenItem>(device, "KHKEKBelegarten", "Kennzeichen");
+            MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
         }
 
         public GenericDevice Adapter { get; }
@@ -34,5 +35,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<EKBelegeItem> EKBelege { get; }
         public EntityTable<VKBelegartenItem> VKBelegarten { get; }
         public EntityTable<EKBelegartenItem> EKBelegarten { get; }
+        public EntityTable<MandantenPeriodenItem> MandantenPerioden { get; }
     }
 }
