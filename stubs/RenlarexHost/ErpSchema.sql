@@ -1067,6 +1067,47 @@ CREATE TABLE ELBELORDispoArtikel (
     PRIMARY KEY (Mandant, BelPosID, Type)
 )
 GO
+CREATE TABLE ELBELORArtikelgruppen (
+    Mandant smallint NOT NULL,
+    Hauptartikelgruppe varchar(255) NOT NULL,
+    VaterArtikelgruppe varchar(255) NOT NULL,
+    Artikelgruppe varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelgruppe)
+)
+GO
+CREATE TABLE ELBELORArtikelplanung (
+    Mandant smallint NOT NULL,
+    PlanID int NOT NULL,
+    Plannummer varchar(255) NULL,
+    Planart smallint NULL,
+    PlanungStart datetime NULL,
+    PlanungEnde datetime NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, PlanID)
+)
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_Aktion smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
+GO
+CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO
 -- 010 (belnetor.Mde)
 CREATE TABLE USysSetup (
     Tree varchar(255) NOT NULL,
@@ -1230,6 +1271,362 @@ CREATE TABLE ELBELORDmsDocumentLink (
     IsPrintedDocument int NULL,
     DmsID varchar(50) NULL
 )
+GO
+-- 030 belnetor.Sage100.Integration.Telrirel: sales/purchase documents (head, positions, types, processes), accounting
+-- open items (KHKOP*), disposition stack and lines, document texts; the KHK* names of the document tables as views.
+ALTER TABLE ELBELORVKBelege ADD Belegnummer int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegdatum datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegjahr smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Periode int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegart smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0Empfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD VorID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD ReferenzBelID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Bearbeiter varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Bruttobetrag decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD FibuHandle int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD WKz varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD SaveStatus smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RabattAbsolut1 smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RabattAbsolut2 smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag3 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Interessent smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Kommissionierungsfreigabe smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0EinmalkundeAdrNr int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Position varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Positionstyp smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Mengeneinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Menge decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Einzelpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Gesamtpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD IstErledigt smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Bezeichnung varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Nummernkreis varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Projekt smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GG smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGGeliefert smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGGeliefertWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnet smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnetWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGRetour smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGRetourWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGKommissionGeliefert smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD AnzeigeIndex smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegdatum datetime NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegjahr smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Periode int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Belegart smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Empfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD VorID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD ReferenzBelID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Bearbeiter varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Bruttobetrag decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD FibuHandle int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD WKz varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD SaveStatus smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RabattAbsolut1 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RabattAbsolut2 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag3 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Position varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Positionstyp smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Mengeneinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Menge decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Einzelpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Gesamtpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD IstErledigt smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Bezeichnung varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Nummernkreis varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Projekt smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GG smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGGeliefert smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGGeliefertWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGBerechnet smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGBerechnetWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGRetour smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGRetourWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD GGKommissionGeliefert smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD AnzeigeIndex smallint NULL
+GO
+CREATE TABLE KHKOPHauptsatz (
+    Mandant smallint NOT NULL,
+    TAN int NOT NULL,
+    Kto varchar(255) NULL,
+    Adresse int NULL,
+    Belegnummer varchar(255) NULL,
+    Betrag decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, TAN)
+)
+GO
+CREATE TABLE KHKOPNebensatz (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Periode int NULL,
+    Betrag decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+CREATE TABLE ELBELORDispoStapel (
+    Mandant smallint NOT NULL,
+    Stapelkennung varchar(255) NOT NULL,
+    Stapeltyp smallint NULL,
+    Dispotermin datetime NULL,
+    Dispowoche int NULL,
+    Bestelltermin datetime NULL,
+    Bestellwoche int NULL,
+    Gebindefaktor smallint NULL,
+    Mindestbestellmenge smallint NULL,
+    PRIMARY KEY (Mandant, Stapelkennung)
+)
+GO
+CREATE TABLE ELBELORDispoStapelPositionen (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Stapelkennung varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Lieferant varchar(255) NULL,
+    Bestellnummer varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Referenzbezeichnung1 varchar(255) NULL,
+    Referenzbezeichnung2 varchar(255) NULL,
+    Dimensionstext varchar(255) NULL,
+    Langtext varchar(max) NULL,
+    Sprache varchar(255) NULL,
+    Bestelltermin datetime NULL,
+    Bestellwoche int NULL,
+    Liefertermin datetime NULL,
+    Lieferwoche int NULL,
+    Wiederbeschaffungszeit smallint NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeBasisEinheit varchar(255) NULL,
+    MengeBasisNKS smallint NULL,
+    MengeEKEinheit varchar(255) NULL,
+    MengeEKUmrechnung decimal(21,8) NULL,
+    MengeEKNKS smallint NULL,
+    MengeEKMindest decimal(21,8) NULL,
+    MengeEKGebinde decimal(21,8) NULL,
+    Einzelpreis decimal(21,8) NULL,
+    EinzelpreisNks smallint NULL,
+    Preiseinheit int NULL,
+    Rabatt decimal(21,8) NULL,
+    Gesamtpreis decimal(21,8) NULL,
+    GesamtpreisIntern decimal(21,8) NULL,
+    WKz varchar(255) NULL,
+    Besteuerung smallint NULL,
+    EULand varchar(255) NULL,
+    EUUStID varchar(255) NULL,
+    Steuerklasse smallint NULL,
+    Erloescode smallint NULL,
+    ErloescodeLieferant smallint NULL,
+    Kostenstelle varchar(255) NULL,
+    Kostentraeger varchar(255) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO
+CREATE VIEW KHKEKBelegePositionen AS SELECT * FROM ELBELOREKBelegePositionen
+GO
+CREATE VIEW KHKVKBelegeVorgaenge AS SELECT * FROM ELBELORVKBelegeVorgaenge
+GO
+CREATE VIEW KHKEKBelegeVorgaenge AS SELECT * FROM ELBELOREKBelegeVorgaenge
+GO
+CREATE VIEW KHKVKVorgaenge AS SELECT * FROM ELBELORVKVorgaenge
+GO
+CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePositionen
+GO
+CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
+
+GO
+CREATE TABLE ELBELORBelegnachweise (
+    Mandant smallint NOT NULL,
+    Nummernkreis varchar(255) NOT NULL,
+    Jahr smallint NOT NULL,
+    BelegNummer int NULL,
+    PRIMARY KEY (Mandant, Nummernkreis, Jahr)
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD KtoTyp smallint NULL
+GO
+CREATE TABLE ELBELOREKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenLager AS SELECT * FROM ELBELOREKBelegePositionenLager
+GO
+-- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
+BEGIN
+    UPDATE ELBELORVKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKEKVorgaengePositionen
+BEGIN
+    UPDATE ELBELOREKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelege_Update030 INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Kommissionierungsfreigabe = NEW.Kommissionierungsfreigabe, A0EinmalkundeAdrNr = NEW.A0EinmalkundeAdrNr WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+-- 030: the user-defined fields (USER_*) of document positions and articles the code reads and writes.
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstMengeVPManuell smallint NULL
 GO
 -- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
 -- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
@@ -1552,4 +1949,8 @@ CREATE TABLE USysUserPreferences (
     Wert varchar(max) NULL,
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
+GO
+-- 001 belnetor.AbsatzplanKI: movement types that count for the sales-plan forecast
+GO
+ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO

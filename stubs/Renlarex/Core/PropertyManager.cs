@@ -10,8 +10,6 @@ namespace Renlarex.Core.Tools
         private readonly Mandant _man;
         public PropertyManager(Mandant man) { _man = man; }
 
-        public PropertyCollection PropertiesAllUsers => new PropertyCollection(this);
-
         public object GetValue(int id)
         {
             using (var cmd = _man.MainDevice.GenericConnection.Connection.CreateCommand())
@@ -24,6 +22,12 @@ namespace Renlarex.Core.Tools
                 return v is DBNull ? null : v;
             }
         }
+
+        public object GetValue(int id, bool allUsers) => GetValue(id);
+        public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
+
+        /// <summary>The company settings that hold for every user.</summary>
+        public MandantProperties PropertiesAllUsers => new MandantProperties(this);
 
         public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
         public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));

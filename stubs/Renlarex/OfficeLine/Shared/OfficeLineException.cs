@@ -18,6 +18,7 @@ namespace Renlarex.OfficeLine.Shared
         }
 
         public int ErrorNumber { get; }
+        public int Number => ErrorNumber;
 
         public override void GetObjectData(SerializationInfo info, StreamingContext context)
         {

@@ -7,5 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
     public class LagerPositionCollection : List<LagerPosition>
     {
         public void Add(LagerPosition item, string key) => Add(item);
+
+        /// <summary>Removes every line the predicate matches.</summary>
+        public void Remove(System.Predicate<LagerPosition> match) => RemoveAll(match);
     }
 }
