@@ -13,6 +13,11 @@ namespace belnetor.Sage100.Wawi.Extension
             OLStandard = 1
         }
 
+        public enum MandantProperty : int
+        {
+            ModusPeriodenSperrung = 250204305
+        }
+
         public enum SperrTyp : int
         {
             Sperren = 1,

@@ -1,5 +1,5 @@
 using belnetor.Sage100.Wawi.Extension.BusinessLogic;
-using belnetor.Sage100.Wawi.Extension.Enum;
+using static belnetor.Sage100.Wawi.Extension.Enum;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
@@ -55,8 +55,8 @@ namespace belnetor.Sage100.Wawi.Extension.RealTimeData
                         var periodeEntsperrenAb = ConversionHelper.ToInt32(parameters.TryGetItem("_PeriodeEntsperrenAb").Value);
 
                         var periodenManagerEntsperren = new PeriodeManager(Mandant, SperrTyp.Entsperren, datenUeberschreiben);
-                        if (manProp == (int)ModusPeriodenSperrung.OLStandard) periodenManagerEntsperren.ExecuteOLStandard(periodeEntsperrenAb);
-                        if (manProp == (int)ModusPeriodenSperrung.Benutzer)
+                        if (manProp == (int)SperrModus.OLStandard) periodenManagerEntsperren.ExecuteOLStandard(periodeEntsperrenAb);
+                        if (manProp == (int)SperrModus.BenutzerDefiniert)
                         {
                             // User mode needs the prepared period set first; Execute works on what
                             // Prepare collected.
@@ -70,8 +70,8 @@ namespace belnetor.Sage100.Wawi.Extension.RealTimeData
                         var periodeSperrenBis = ConversionHelper.ToInt32(parameters.TryGetItem("_PeriodeSperrenBis").Value);
 
                         var periodenManagerSperren = new PeriodeManager(Mandant, SperrTyp.Sperren, datenUeberschreiben);
-                        if (manProp == (int)ModusPeriodenSperrung.OLStandard) periodenManagerSperren.ExecuteOLStandard(periodeSperrenBis);
-                        if (manProp == (int)ModusPeriodenSperrung.Benutzer)
+                        if (manProp == (int)SperrModus.OLStandard) periodenManagerSperren.ExecuteOLStandard(periodeSperrenBis);
+                        if (manProp == (int)SperrModus.BenutzerDefiniert)
                         {
                             periodenManagerSperren.PrepareBenutzerPerioden(jahr, periodeVon, periodeBis, benutzerVon, benutzerBis, gesperrtVerkauf, gesperrtEinkauf, gesperrtLager, gesperrtProduktion, alleBenutzer);
                             periodenManagerSperren.ExecuteBenutzerPerioden();

@@ -4,7 +4,6 @@ using Renlarex.Shared.RealTimeData.Core;
 using System;
 using System.Linq;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Shared.Data.Data;
 
 namespace belnetor.Sage100.Wawi.Extension.RealTimeData.BusinessProcessPrint
 {
@@ -36,7 +35,7 @@ namespace belnetor.Sage100.Wawi.Extension.RealTimeData.BusinessProcessPrint
 
             // When the table does not exist in this database, an empty result is returned instead
             // of a query error.
-            if (!DataSchemaHelper.ObjectExists(MandantExtensions.RealConnection(Mandant.MainDevice), MandantExtensions.RealTransaction(Mandant.MainDevice), "abaMdeKommissionierzonen")) return result;
+            if (!DataSchemaHelper.ObjectExists(GenericDeviceDapper.RealConnection(Mandant.MainDevice), GenericDeviceDapper.RealTransaction(Mandant.MainDevice), "abaMdeKommissionierzonen")) return result;
 
             // Aktiv = -1 is the true value of the boolean flag column as this code stores it. The
             // dirty read avoids waiting on locks, at the price of possibly showing uncommitted

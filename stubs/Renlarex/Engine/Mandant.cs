@@ -74,6 +74,7 @@ namespace Renlarex.OfficeLine.Engine
                 throw;
             }
             var man = new Mandant(this, id, device);
+            Renlarex.ApplicationServer.OfficeLine.ServiceContext.Current = new Renlarex.ApplicationServer.OfficeLine.ServiceContext(man);
             GarritixDefinitionManager.Fire(new GARRITIXContextAfterOpenMandant(man));
             return man;
         }

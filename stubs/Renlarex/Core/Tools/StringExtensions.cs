@@ -36,5 +36,8 @@ namespace Renlarex.Core.Tools
             if (string.IsNullOrEmpty(value) || string.IsNullOrEmpty(oldValue)) return value;
             return value.Replace(oldValue, newValue ?? string.Empty);
         }
+
+        /// <summary>True for null, "" and blanks only.</summary>
+        public static bool IsEmpty(this string value) => string.IsNullOrWhiteSpace(value);
     }
 }

@@ -4,7 +4,7 @@
 using System;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.Shared.RealTimeData.Common;
-using Renlarex.Shared.RealTimeData.Core;
+using Renlarex.Shared.RealTimeData.Common;
 
 namespace Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses
 {

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host: the result of a RealTimeData business process: rows, total line and error.
 using System;
-using Renlarex.Shared.RealTimeData.Core;
+using Renlarex.Shared.RealTimeData.Common;
 
 namespace Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses
 {

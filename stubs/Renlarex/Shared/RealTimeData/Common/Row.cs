@@ -1,8 +1,8 @@
-// Stand-in for the Renlarex host: one row of a RealTimeData row set (Renlarex.Shared.RealTimeData.Core): named values.
+// Stand-in for the Renlarex host: one row of a RealTimeData row set (Renlarex.Shared.RealTimeData.Common): named values.
 using System;
 using System.Collections.Generic;
 
-namespace Renlarex.Shared.RealTimeData.Core
+namespace Renlarex.Shared.RealTimeData.Common
 {
     public class Row
     {
@@ -17,6 +17,16 @@ namespace Renlarex.Shared.RealTimeData.Core
         public IEnumerable<KeyValuePair<string, object>> Values => _values;
 
         public void Fill(string name, object value) => _values[name] = value;
+
+        /// <summary>The value converted to T (default of T for a missing or empty value).</summary>
+        public T GetValue<T>(string name)
+        {
+            var v = this[name];
+            if (v == null || v is DBNull) return default(T);
+            if (v is T t) return t;
+            var type = Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T);
+            return (T)Convert.ChangeType(v, type, System.Globalization.CultureInfo.InvariantCulture);
+        }
 
         public override string ToString() => string.Join(", ", System.Linq.Enumerable.Select(_values, kv => kv.Key + "=" + kv.Value));
     }

@@ -1,7 +1,7 @@
 // Stand-in for the Renlarex host: the rows a RealTimeData business process gets and returns, with the column names.
 using System.Collections.Generic;
 
-namespace Renlarex.Shared.RealTimeData.Core
+namespace Renlarex.Shared.RealTimeData.Common
 {
     public class RowSet : List<Row>
     {

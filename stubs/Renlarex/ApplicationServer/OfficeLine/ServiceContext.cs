@@ -1,0 +1,15 @@
+// Stand-in for the Renlarex host type Renlarex.ApplicationServer.OfficeLine.ServiceContext: the application server's
+// context of the running service call; Current holds the company the host opened last.
+using Renlarex.OfficeLine.Engine;
+
+namespace Renlarex.ApplicationServer.OfficeLine
+{
+    public class ServiceContext
+    {
+        public ServiceContext(Mandant mandant) { Mandant = mandant; }
+
+        public static ServiceContext Current { get; set; }
+
+        public Mandant Mandant { get; }
+    }
+}
