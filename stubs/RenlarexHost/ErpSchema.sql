@@ -1954,3 +1954,11 @@ GO
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO
+-- 064/065 belnetor.Sage100.Wawi.Extension: picking zone of a warehouse and of a storage place, Wawi lock of a period
+GO
+ALTER TABLE ELBELORLagerorte ADD USER_Kommissionierzone varchar(255) NULL
+GO
+ALTER TABLE ELBELORLagerplaetze ADD USER_Kommissionierzone varchar(255) NULL
+GO
+ALTER TABLE ELBELORMandantenPerioden ADD USER_IstGesperrtWawi smallint NULL
+GO
