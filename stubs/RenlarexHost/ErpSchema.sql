@@ -1962,3 +1962,36 @@ ALTER TABLE ELBELORLagerplaetze ADD USER_Kommissionierzone varchar(255) NULL
 GO
 ALTER TABLE ELBELORMandantenPerioden ADD USER_IstGesperrtWawi smallint NULL
 GO
+-- 187/073 belnetor.Sage100.Wawi.Kundenhierarchie: sales statistics per position, hierarchy on documents, units of positions
+GO
+CREATE TABLE ELBELORStatVK (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    BelPosId int NULL,
+    Kunde varchar(255) NULL,
+    Kundengruppe varchar(255) NULL,
+    Artikel varchar(255) NULL,
+    Menge decimal(21,8) NULL,
+    Umsatz decimal(21,8) NULL
+)
+GO
+ALTER TABLE ELBELORArtikelgruppen ADD TempSelectKey varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Kunde varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Kontor varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Zentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_intZentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKUmrechnung decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKEinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKNKS smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasiseinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasisNKS smallint NULL
+GO
