@@ -1995,3 +1995,13 @@ ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasiseinheit varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasisNKS smallint NULL
 GO
+ALTER TABLE ELBELORVKBelege ADD A0AdressNr int NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Kunde varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Kontor varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Zentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_intZentrale varchar(255) NULL
+GO

@@ -15,3 +15,6 @@ DELETE FROM USysSecurityUser WHERE UserName IN ('anna', 'bert');
 INSERT INTO USysSecurityUser (UserName) VALUES ('anna'), ('bert');
 DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft = 250204305;
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250204305, 0, 1, '2', '*');
+-- picking zones: K1 and K2 active, K3 inactive
+DELETE FROM abaMdeKommissionierzonen WHERE Mandant = 1;
+INSERT INTO abaMdeKommissionierzonen (Mandant, Kommissionierzone, Matchcode, Aktiv) VALUES (1, 'K1', 'Kleinteile', -1), (1, 'K2', 'Palettenware', -1), (1, 'K3', 'Alt', 0);

@@ -12,3 +12,7 @@ INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, 
   (1, 7101, 7201, 'KH-A1', 'G1', 10, 1, 'Stk', 0, 'Stk', 0), (1, 7102, 7202, 'KH-A1', 'G1', 5, 1, 'Stk', 0, 'Stk', 0);
 DELETE FROM ELBELORStatVK WHERE Mandant = 1 AND BelPosId IN (7201, 7202);
 INSERT INTO ELBELORStatVK (Mandant, BelPosId, Kunde, Kundengruppe, Artikel, Menge, Umsatz) VALUES (1, 7201, 'D100', 'KG1', 'KH-A1', 10, 25.00), (1, 7202, 'D100', 'KG1', 'KH-A1', 5, 12.50);
+-- the address of customer D100 in the hierarchy Z9 / K9 (the documents carry Z1 / K1 until copied)
+DELETE FROM ELBELORAdressen WHERE Mandant = 1 AND Adresse = 7001;
+INSERT INTO ELBELORAdressen (Mandant, Adresse, Name1, USER_Kunde, USER_Kontor, USER_Zentrale, USER_intZentrale) VALUES (1, 7001, 'Dachdecker Meier', 'D100', 'K9', 'Z9', 'I9');
+UPDATE ELBELORVKBelege SET A0AdressNr = 7001 WHERE Mandant = 1 AND BelID IN (7101, 7102);
