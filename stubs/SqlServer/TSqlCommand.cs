@@ -38,7 +38,29 @@ namespace SqlServerStandIn
         protected override DbParameter CreateDbParameter() => new TSqlParameter();
 
         /// <summary>The SQLite text this command runs.</summary>
-        public string TranslatedText => InlineTableFunctions(TSqlTranslator.Translate(CommandText));
+        public string TranslatedText => WritableViews(InlineTableFunctions(TSqlTranslator.Translate(CommandText)));
+
+        private static readonly Regex WriteTarget = new Regex(@"^\s*(?:UPDATE|INSERT\s+INTO|DELETE\s+FROM)\s+\[?(\w+)\]?", RegexOptions.IgnoreCase);
+        private static readonly Regex SingleTableView = new Regex(@"\bAS\s+SELECT\s+\*\s+FROM\s+\[?(\w+)\]?\s*;?\s*$", RegexOptions.IgnoreCase);
+
+        /// <summary>A write to a view that is SELECT * of one table (the ERP's KHK* names of its ELBELOR* tables) goes to that
+        /// table: SQL Server writes through such a view, SQLite does not.</summary>
+        private string WritableViews(string sql)
+        {
+            var m = WriteTarget.Match(sql);
+            if (!m.Success || _connection == null) return sql;
+            string view;
+            using (var cmd = _connection.Inner.CreateCommand())
+            {
+                cmd.Transaction = _connection.InnerTransaction;
+                cmd.CommandText = "SELECT sql FROM sqlite_master WHERE type = 'view' AND name = $n COLLATE NOCASE";
+                cmd.Parameters.AddWithValue("$n", m.Groups[1].Value);
+                view = cmd.ExecuteScalar() as string;
+            }
+            var table = view == null ? null : SingleTableView.Match(view);
+            if (table == null || !table.Success) return sql;
+            return Regex.Replace(sql, @"(?<![\w.@$])\[?" + Regex.Escape(m.Groups[1].Value) + @"\]?(?!\w)", table.Groups[1].Value, RegexOptions.IgnoreCase);
+        }
 
         private static readonly Regex ParameterName = new Regex(@"(?<![@\w])@(\w+)");
 

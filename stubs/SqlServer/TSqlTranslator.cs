@@ -191,8 +191,9 @@ namespace SqlServerStandIn
             if (!string.Equals(table, target, StringComparison.OrdinalIgnoreCase) && !string.Equals(alias, target, StringComparison.OrdinalIgnoreCase))
                 return code;
             setPart = QualifiedTarget.Replace(setPart, "$1$2$3");
-            var others = Regex.Matches(fromPart.Substring(first.Length), @"JOIN\s+\[?\w+\]?\s+(?:AS\s+)?(\[?\w+\]?)", RegexOptions.IgnoreCase)
-                              .Cast<Match>().Select(x => Unbracket(x.Groups[1].Value));
+            // a joined table without alias ("JOIN u ON …") is named by its table name
+            var others = Regex.Matches(fromPart.Substring(first.Length), @"JOIN\s+(\[?\w+\]?)(?:\s+(?:AS\s+)?(?!ON\b)(\[?\w+\]?))?", RegexOptions.IgnoreCase)
+                              .Cast<Match>().Select(x => Unbracket(x.Groups[2].Success ? x.Groups[2].Value : x.Groups[1].Value));
             bool setUsesJoined = others.Any(o => Regex.IsMatch(setPart, @"\b" + Regex.Escape(o) + @"\.", RegexOptions.IgnoreCase));
             string result;
             if (!setUsesJoined)

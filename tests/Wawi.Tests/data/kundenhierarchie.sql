@@ -16,3 +16,6 @@ INSERT INTO ELBELORStatVK (Mandant, BelPosId, Kunde, Kundengruppe, Artikel, Meng
 DELETE FROM ELBELORAdressen WHERE Mandant = 1 AND Adresse = 7001;
 INSERT INTO ELBELORAdressen (Mandant, Adresse, Name1, USER_Kunde, USER_Kontor, USER_Zentrale, USER_intZentrale) VALUES (1, 7001, 'Dachdecker Meier', 'D100', 'K9', 'Z9', 'I9');
 UPDATE ELBELORVKBelege SET A0AdressNr = 7001 WHERE Mandant = 1 AND BelID IN (7101, 7102);
+-- the account of customer D100 (group KG1) on address 7001
+DELETE FROM ELBELORKontokorrent WHERE Mandant = 1 AND Kto = 'D100';
+INSERT INTO ELBELORKontokorrent (Mandant, Kto, Adresse, Gruppe) VALUES (1, 'D100', 7001, 'KG1');
