@@ -89,8 +89,6 @@ namespace Renlarex.OfficeLine.Configuration.Data { internal static class Namespa
 namespace Renlarex.OfficeLine.ControlCenter { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.ControlCenter.Host.MacroHost { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.ControlCenter.Shared { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Core.Common { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Core.Engine.Interface { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.DMS { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Data { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Data.Access { internal static class NamespaceMarker { } }
@@ -168,7 +166,6 @@ namespace Renlarex.OfficeLine.Erweiterungen.Chargen { internal static class Name
 namespace Renlarex.OfficeLine.Garritix { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Garritix.Csv.CsvDocuments { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Generated { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Globalization { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Interop { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Interop90 { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.MacroLib { internal static class NamespaceMarker { } }
@@ -176,11 +173,9 @@ namespace Renlarex.OfficeLine.Parameters { internal static class NamespaceMarker
 namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pelriro.Buchungserfassung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.Engine { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag.Entities { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag.Helpers { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag.Tools { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kalender { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung.Config { internal static class NamespaceMarker { } }

@@ -5,5 +5,8 @@ namespace Renlarex.Core.Tools
     {
         /// <summary>True when every bit of flag is set in value.</summary>
         public static bool IsTrue(long value, long flag) => (value & flag) == flag && flag != 0;
+
+        /// <summary>The value with the bits of <paramref name="bit"/> set (or cleared).</summary>
+        public static int SetBit(int value, int bit, bool set) => set ? value | bit : value & ~bit;
     }
 }

@@ -9,6 +9,13 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
         public string Text { get; set; } = string.Empty;
+        /// <summary>The article's stock on the bin as read with the position.</summary>
+        public decimal Bestand { get; set; }
+        /// <summary>The booking writes the stock at once instead of through the batch run.</summary>
+        public bool BestandBuchen { get; set; }
+        public int LagerbuchungHandle { get; set; }
+        public int LagerbuchungHandleNew { get; set; }
+        public int RueckmeldungHandle { get; set; }
         public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
         public SeriennummernEintragCollection SeriennummernEintraege { get; set; } = new SeriennummernEintragCollection();
     }

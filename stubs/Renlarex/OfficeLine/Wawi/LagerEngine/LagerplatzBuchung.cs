@@ -2,7 +2,8 @@
 // article on storage bins. Save books it in the company database: an issue lowers the stock row of
 // (source bin, article, variant) in ELBELORLagerplatzbestaende, a receipt raises the one of the target bin, a transfer
 // does both; batches go to ELBELORLagerplatzbestaendeChargen, serial numbers to ELBELORLagerplatzbestaendeSerienNr,
-// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle.
+// and the booking itself is written to ELBELORLagerplatzbuchungen under a new BuchungsHandle (or the BuchungsHandleNew
+// the caller drew). Validate checks a booking (and books it at once when asked); Undo takes a saved booking back.
 using System;
 using System.Globalization;
 using Renlarex.OfficeLine.Data;
@@ -23,7 +24,18 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             Bewegungsdatum = applikationsDatum;
         }
 
+        public LagerplatzBuchung(Mandant man, DateTime applikationsDatum, short mandantenJahr, bool readOnly) : this(man, applikationsDatum, mandantenJahr)
+        {
+            Lagerbewegungsart = new Lagerbewegungsart(man, applikationsDatum);
+        }
+
         public DateTime ApplikationsDatum { get; }
+        /// <summary>The number the booking is saved under when the caller draws it beforehand.</summary>
+        public int BuchungsHandleNew { get; set; }
+        public LagerPosition LagerPosition { get; set; }
+        /// <summary>The central movement log is left out for this booking (the stand-in keeps no such log).</summary>
+        public bool LagerBewegungsProtokollDeactivate { get; set; }
+        public bool IstGespeichert { get; private set; }
         public short MandantenJahr { get; }
         public Lagerbewegungsart Lagerbewegungsart { get; set; }
         public string Bewegungsart { get; set; }
@@ -89,7 +101,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 if (abgang) Book(herkunft.PlatzHandle, -1);
                 if (zugang) Book(ziel.PlatzHandle, 1);
                 lagerJob?.EnsureSaved();
-                BuchungsHandle = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
+                BuchungsHandle = BuchungsHandleNew != 0 ? BuchungsHandleNew : _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
                 var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
                     + "VALUES (@Mandant, @BuchungsID, @Job, @Bewegungsart, @Bestandswirkung, @Artikelnummer, @AuspraegungID, @HerkunftsLPKennung, @ZielLPKennung, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
                 cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
@@ -112,6 +124,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 cmd.AppendInParameter("Benutzer", typeof(string), _man.Benutzer.Name);
                 cmd.ExecuteNonQuery();
                 conn.CommitTransaction();
+                IstGespeichert = true;
                 return true;
             }
             catch (Exception ex)
@@ -121,6 +134,34 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 Errors.AppendError(25020, ex.Message);
                 return false;
             }
+        }
+
+        /// <summary>Checks the booking on its bins (the stock only while the company forbids negative stock, setting 2);
+        /// with <paramref name="bestandBuchen"/> a valid booking is saved at once, else it waits for the batch run.</summary>
+        public bool Validate(Lagerplatz herkunft, Lagerplatz ziel, bool jobCleared, bool mitDispo, bool bestandBuchen)
+            => Save(herkunft, ziel, null, _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftLagerbestandNegativ != 2, mitDispo, true, false, !bestandBuchen);
+
+        /// <summary>Takes a saved booking back: the stock of its bins is restored and the row deleted.</summary>
+        internal static void Undo(Mandant man, int buchungsId)
+        {
+            var conn = man.MainDevice.GenericConnection;
+            string artikel;
+            int auspraegung, herkunft, ziel;
+            decimal menge;
+            using (var r = conn.ExecuteReader("SELECT Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager FROM ELBELORLagerplatzbuchungen WHERE Mandant = "
+                                              + man.Id + " AND BuchungsID = " + buchungsId))
+            {
+                if (!r.Read()) return;
+                artikel = r.GetString("Artikelnummer");
+                auspraegung = r.GetInt32("AuspraegungID");
+                herkunft = r.GetInt32("HerkunftsLPKennung");
+                ziel = r.GetInt32("ZielLPKennung");
+                menge = r.GetDecimal("MengeLager");
+            }
+            var back = new LagerplatzBuchung(man, DateTime.Today, 0) { Artikelnummer = artikel, AuspraegungsHandle = auspraegung, MengeLager = menge };
+            if (herkunft != 0) back.Book(herkunft, 1);
+            if (ziel != 0) back.Book(ziel, -1);
+            conn.ExecuteNonQuery("DELETE FROM ELBELORLagerplatzbuchungen WHERE Mandant = " + man.Id + " AND BuchungsID = " + buchungsId);
         }
 
         /// <summary>Takes a saved booking back: its stock change is reversed and its row deleted.</summary>

@@ -1,6 +1,14 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions: helpers of the stock engine.
-namespace Renlarex.OfficeLine.Wawi.LagerEngine
+// Stand-in for the Renlarex host: helpers of the stock engine (Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.BasicFunctions).
+// A namespace holding a standard module of the same name, as the callers use it: VB files import the namespace next to
+// Renlarex.OfficeLine.Pps.Tool (whose BasicFunctions they mean) and name the members as
+// Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.CopyValuesLagerPosition (module members); C# imports the namespace.
+using System;
+using Microsoft.VisualBasic.CompilerServices;
+using Renlarex.OfficeLine.Engine;
+
+namespace Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions
 {
+    [StandardModule]
     public static class BasicFunctions
     {
         /// <summary>Appends a copy of every stock place line of <paramref name="source"/> to <paramref name="target"/>.</summary>
@@ -26,6 +34,12 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             if (source.ChargenCollection != null) foreach (var c in source.ChargenCollection) target.ChargenCollection.Add(c.Clone());
             target.SeriennummernEintraege = new SeriennummernEintragCollection();
             if (source.SeriennummernEintraege != null) foreach (var s in source.SeriennummernEintraege) target.SeriennummernEintraege.Add(s.Clone());
+        }
+    
+        /// <summary>Dates the central stock movement log of a job. The stand-in keeps no movement log besides the
+        /// bookings themselves (ELBELORLagerplatzbuchungen), so there is nothing to date.</summary>
+        public static void UpdateDatumLagerBewegungsProtokoll(Mandant mandant, int jobHandle, DateTime datum)
+        {
         }
     }
 }
