@@ -185,8 +185,6 @@ namespace Renlarex.OfficeLine.Pps.Ressourcenliste { internal static class Namesp
 namespace Renlarex.OfficeLine.Pps.Rueckmeldung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.Basic { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.GesamtRueckmeldung { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungArbeitsplatz { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungFertigungsauftrag { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungKapplan { internal static class NamespaceMarker { } }
