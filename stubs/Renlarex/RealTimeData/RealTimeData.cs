@@ -133,7 +133,7 @@ namespace Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess
         {
             Mandant = mandant;
             Context = new RealTimeDataContext(mandant);
-            Renlarex.Core.ServerEnvironment.ServiceContext.Current.ApplicationContext = Context;
+            Renlarex.ApplicationServer.OfficeLine.ServiceContext.Current.ApplicationContext = Context;
             cancel = false;
             cancelMessage = null;
             Prepare();
