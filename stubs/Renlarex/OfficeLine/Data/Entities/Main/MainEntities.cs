@@ -28,6 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
+            MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
         }
 
         public GenericDevice Adapter { get; }
@@ -50,5 +51,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
         public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
+        public EntityTable<MandantenPeriodenItem> MandantenPerioden { get; }
     }
 }
