@@ -83,7 +83,7 @@ Public Class WaageTerminal
             memo = FormsHandler.MemoDialog("Memo", "Memo", "")
         End If
 
-        Return _waage.Wiegen(mitProtokoll, protokollId, memo, WTSClient.GetTSClientName(), 0L, 0)
+        Return _waage.Wiegen(mitProtokoll, protokollId, memo, Sage100.Integration.Tools.GetTSClientName(), 0L, 0)
 
     End Function
 
@@ -98,7 +98,7 @@ Public Class WaageTerminal
             memo = FormsHandler.MemoDialog("Memo", "Memo", "")
         End If
 
-        Return _waage.Zuwiegen(mitProtokoll, protokollId, memo, WTSClient.GetTSClientName(), 0L, 0)
+        Return _waage.Zuwiegen(mitProtokoll, protokollId, memo, Sage100.Integration.Tools.GetTSClientName(), 0L, 0)
 
     End Function
 
