@@ -1,5 +1,6 @@
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
+using belnetor.Shared.Tools;
 using belnetor.Waage.Core;
 using belnetor.Waage.WinForms;
 using Renlarex.Core.Tools;

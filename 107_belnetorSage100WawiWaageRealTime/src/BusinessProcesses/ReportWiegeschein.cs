@@ -1,5 +1,4 @@
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Report;
 using belnetor.Shared.Data;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Core;

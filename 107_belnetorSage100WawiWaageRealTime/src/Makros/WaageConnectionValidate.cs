@@ -1,4 +1,5 @@
 using belnetor.Sage100.Integration.Data;
+using belnetor.Shared.Tools;
 using belnetor.Waage.Core;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
