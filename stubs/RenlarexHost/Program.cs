@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
-//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
+//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]...
 //                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
 using System;
 using System.Collections;
@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -168,6 +168,9 @@ namespace RenlarexHost
                        ?? throw new ArgumentException("no AppLibrary call " + args[0]);
             var function = args.Count > 1 ? args[1] : string.Empty;
             var obj = Activator.CreateInstance(type);
+            // name=value after the function name: the macro variables the calling macro hands over
+            if (type.GetProperty("MacroTempVars", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(obj) is IDictionary<string, object> temp)
+                foreach (var kv in Pairs(args.Skip(2))) temp[kv.Key] = kv.Value;
             var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
             Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
             return 0;
