@@ -1553,3 +1553,6 @@ CREATE TABLE USysUserPreferences (
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
 GO
+-- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
+ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL
+GO

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
-//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]...
+//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]...
 //                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
 using System;
 using System.Collections;
@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]... | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -82,6 +82,7 @@ namespace RenlarexHost
                         case "garritix": rc = FireGarritix(man, cmdArgs); break;
                         case "macro": rc = RunMacro(man, assemblies, cmdArgs); break;
                         case "call": rc = RunCall(man, assemblies, cmdArgs); break;
+                        case "process": rc = RunProcess(man, assemblies, cmdArgs); break;
                         case "invoke": rc = Invoke(man, cmdArgs); break;
                         case "sql": rc = Sql(man, string.Join(" ", cmdArgs)); break;
                         default: Console.Error.WriteLine("unknown command " + rest[0]); return 2;
@@ -174,6 +175,20 @@ namespace RenlarexHost
             var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
             Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
             return 0;
+        }
+
+        /// <summary>Runs a business process (data service) by its class name: name=value are its custom parameters; prints the rows it returns.</summary>
+        private static int RunProcess(Mandant man, List<Assembly> assemblies, List<string> args)
+        {
+            var type = assemblies.SelectMany(HostSession.Types).FirstOrDefault(t => !t.IsAbstract && (t.Name == args[0] || t.FullName == args[0])
+                                     && typeof(Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase).IsAssignableFrom(t))
+                       ?? throw new ArgumentException("no business process " + args[0]);
+            var prms = new NamedParameters();
+            prms.AddRange(Pairs(args.Skip(1)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+            var result = ((Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase)Activator.CreateInstance(type)).Run(man, prms, null);
+            Console.WriteLine("process " + args[0] + ": " + result.Count + " row(s)" + (result.ErrorMessage != null ? ", error: " + result.ErrorMessage : ""));
+            foreach (var row in result) Console.WriteLine("  " + row);
+            return result.Error != null ? 3 : 0;
         }
 
         /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
