@@ -1,7 +1,5 @@
-using belnetor.GeplanteAufgaben.Eventing;
 using belnetor.GeplanteAufgaben.Extensibility;
 using belnetor.Shared.FromSage;
-using belnetor.Shared.Logging;
 using Renlarex.OfficeLine.Engine;
 using System;
 using System.Threading;
