@@ -16,6 +16,7 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Shared.Data;
 using FromSageMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Integration.Telrirel
 {
@@ -251,7 +252,7 @@ namespace belnetor.Sage100.Integration.Telrirel
             RecalcMenge(belegPosition, man, recalcVpMenge);
         }
 
-        public static void RecalcMenge(this BelegPosition belegPosition, Mandant man, bool recalcVpMenge)
+        public static void RecalcMenge(this BelegPosition belegPosition, Mandant man, bool recalcVpMenge = true)
         {
             if (recalcVpMenge)
             {
