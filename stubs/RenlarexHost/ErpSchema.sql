@@ -1067,6 +1067,47 @@ CREATE TABLE ELBELORDispoArtikel (
     PRIMARY KEY (Mandant, BelPosID, Type)
 )
 GO
+CREATE TABLE ELBELORArtikelgruppen (
+    Mandant smallint NOT NULL,
+    Hauptartikelgruppe varchar(255) NOT NULL,
+    VaterArtikelgruppe varchar(255) NOT NULL,
+    Artikelgruppe varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelgruppe)
+)
+GO
+CREATE TABLE ELBELORArtikelplanung (
+    Mandant smallint NOT NULL,
+    PlanID int NOT NULL,
+    Plannummer varchar(255) NULL,
+    Planart smallint NULL,
+    PlanungStart datetime NULL,
+    PlanungEnde datetime NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, PlanID)
+)
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD AuspraegungID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Hauptartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Vaterartikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Artikelgruppe varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Liefertermin datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_Aktion smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikWirkungUmsatz smallint NULL
+GO
+CREATE VIEW KHKVKBelegePositionen AS SELECT * FROM ELBELORVKBelegePositionen
+GO
 -- 010 (belnetor.Mde)
 CREATE TABLE USysSetup (
     Tree varchar(255) NOT NULL,
@@ -1267,6 +1308,12 @@ ALTER TABLE ELBELORVKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD RabattAbsolut3 smallint NULL
 GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rabattbetrag3 decimal(21,8) NULL
+GO
 ALTER TABLE ELBELORVKBelege ADD Interessent smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD Kommissionierungsfreigabe smallint NULL
@@ -1325,6 +1372,8 @@ ALTER TABLE ELBELORVKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegarten ADD FibuUebergabe smallint NULL
 GO
+ALTER TABLE ELBELORVKBelegarten ADD AnzeigeIndex smallint NULL
+GO
 ALTER TABLE ELBELOREKBelege ADD Belegnummer int NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD Belegdatum datetime NULL
@@ -1358,6 +1407,12 @@ GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut2 smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD RabattAbsolut3 smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag2 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Rabattbetrag3 decimal(21,8) NULL
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD Position varchar(255) NULL
 GO
@@ -1410,6 +1465,8 @@ GO
 ALTER TABLE ELBELOREKBelegarten ADD Lagerbuchung smallint NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD FibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD AnzeigeIndex smallint NULL
 GO
 CREATE TABLE KHKOPHauptsatz (
     Mandant smallint NOT NULL,
@@ -1503,6 +1560,73 @@ CREATE VIEW KHKVKVorgaengePositionen AS SELECT * FROM ELBELORVKVorgaengePosition
 GO
 CREATE VIEW KHKEKVorgaengePositionen AS SELECT * FROM ELBELOREKVorgaengePositionen
 
+GO
+CREATE TABLE ELBELORBelegnachweise (
+    Mandant smallint NOT NULL,
+    Nummernkreis varchar(255) NOT NULL,
+    Jahr smallint NOT NULL,
+    BelegNummer int NULL,
+    PRIMARY KEY (Mandant, Nummernkreis, Jahr)
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD KtoTyp smallint NULL
+GO
+CREATE TABLE ELBELOREKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenLager AS SELECT * FROM ELBELOREKBelegePositionenLager
+GO
+-- 030 updates its KHK* document and process views (done flags, picking release, one-time customer): SQLite views take it through a trigger.
+CREATE TRIGGER KHKVKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKVKVorgaengePositionen
+BEGIN
+    UPDATE ELBELORVKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelegePositionen_Update INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKVorgaengePositionen_Update INSTEAD OF UPDATE ON KHKEKVorgaengePositionen
+BEGIN
+    UPDATE ELBELOREKVorgaengePositionen SET GGErfuellt = NEW.GGErfuellt WHERE Mandant = OLD.Mandant AND VorPosID = OLD.VorPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_Update INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET IstErledigt = NEW.IstErledigt WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKVKBelege_Update030 INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET Kommissionierungsfreigabe = NEW.Kommissionierungsfreigabe, A0EinmalkundeAdrNr = NEW.A0EinmalkundeAdrNr WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+-- 030: the user-defined fields (USER_*) of document positions and articles the code reads and writes.
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_MengeVP decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ColliAnzahl decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_LieferterminUrsprung datetime NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ReferenzBelPosID int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstMengeVPManuell smallint NULL
 GO
 -- 032 belnetor.Sage100.Integration.Lager: stock movement types, bookings and their jobs, batch stock, address links
 -- of warehouses, and the inventory count lists (lines, counted batches and serial numbers, history, corrections).
@@ -1825,6 +1949,10 @@ CREATE TABLE USysUserPreferences (
     Wert varchar(max) NULL,
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
+GO
+-- 001 belnetor.AbsatzplanKI: movement types that count for the sales-plan forecast
+GO
+ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO
 -- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
 ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
-//                list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]...
+//                list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]...
 //                | invoke <Namespace.Type.Method> [arg]... | sql <statement>
 using System;
 using System.Collections;
@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId> [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]... | invoke <Namespace.Type.Method> [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]... | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -136,31 +136,37 @@ namespace RenlarexHost
             catch (Exception) { return t.Name; }
         }
 
+        /// <summary>garritix Id[+Id…] name=value…: the events in turn; document events share one document object, as the
+        /// host's events of one document do.</summary>
         private static int FireGarritix(Mandant man, List<string> args)
         {
-            var id = GarritixDefinitionManager.ParseListId(args[0]);
-            var bag = new ParameterBag();
-            foreach (var kv in Pairs(args.Skip(1))) bag.StringValues[kv.Key] = kv.Value;
             Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg = null;
-            // a document event gets its document context; another list id whose context the host builds from the bag
-            // (a context type with a static FromBag(Mandant, ParameterBag)) gets that one
-            var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
-                      : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), out beleg)
-                        ?? typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
-                               .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))
-                               .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
-                        ?? new GarritixContextEngine(man, id);
-            foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
-            var ok = GarritixDefinitionManager.Fire(ctx);
-            DocumentContexts.After(id, ctx, ok, beleg);
-            Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
-            // what the handlers left in the context's own objects
-            foreach (var p in ctx.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance | BindingFlags.DeclaredOnly))
-                if (p.GetValue(ctx) is object v && v.GetType().Namespace?.StartsWith("Renlarex", StringComparison.Ordinal) == true)
-                    Console.WriteLine("  " + p.Name + ": " + string.Join(", ", v.GetType().GetProperties().Where(q => q.GetIndexParameters().Length == 0 && (q.PropertyType.IsValueType || q.PropertyType == typeof(string)))
-                                                                                  .Select(q => q.Name + "=" + Show(q.GetValue(v)))));
-            if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
-            return ok ? 0 : 3;
+            foreach (var name in args[0].Split('+'))
+            {
+                var id = GarritixDefinitionManager.ParseListId(name);
+                var bag = new ParameterBag();
+                foreach (var kv in Pairs(args.Skip(1))) bag.StringValues[kv.Key] = kv.Value;
+                // a document event gets its document context; another list id whose context the host builds from the bag
+                // (a context type with a static FromBag(Mandant, ParameterBag)) gets that one
+                var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
+                          : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), ref beleg)
+                            ?? typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
+                                   .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))
+                                   .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
+                            ?? new GarritixContextEngine(man, id);
+                foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
+                var ok = GarritixDefinitionManager.Fire(ctx);
+                DocumentContexts.After(id, ctx, ok, beleg);
+                Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
+                // what the handlers left in the context's own objects
+                foreach (var p in ctx.GetType().GetProperties(BindingFlags.Public | BindingFlags.Instance | BindingFlags.DeclaredOnly))
+                    if (p.GetValue(ctx) is object v && v.GetType().Namespace?.StartsWith("Renlarex", StringComparison.Ordinal) == true)
+                        Console.WriteLine("  " + p.Name + ": " + string.Join(", ", v.GetType().GetProperties().Where(q => q.GetIndexParameters().Length == 0 && (q.PropertyType.IsValueType || q.PropertyType == typeof(string)))
+                                                                                      .Select(q => q.Name + "=" + Show(q.GetValue(v)))));
+                if (ctx.Errors.Count > 0) Console.WriteLine("Errors:\n" + ctx.Errors.GetDescriptionSummary());
+                if (!ok) return 3;
+            }
+            return 0;
         }
 
         private static IEnumerable<Type> Find(List<Assembly> assemblies, Type baseType) =>
@@ -211,11 +217,65 @@ namespace RenlarexHost
         }
 
         /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order.</summary>
+        /// open company's; the others take the command-line arguments in order ({Member=value;...}: an object's properties or fields).</summary>
         private static int Invoke(Mandant man, List<string> args)
         {
             invokeMandant = man;
+            if (args[0].EndsWith(")") && args[0].Contains("(")) return InvokeObject(man, args);
             return (int)InvokeCore(man, args, false);
+        }
+
+        /// <summary>invoke Namespace.Type(arg,…) .Method [arg]… .Method [arg]…: makes one object (host parameters of the
+        /// constructor filled as for a call) and calls its methods one after the other, printing each result.</summary>
+        private static int InvokeObject(Mandant man, List<string> args)
+        {
+            int open = args[0].IndexOf('(');
+            var typeName = args[0].Substring(0, open);
+            var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
+                       ?? throw new ArgumentException("no type " + typeName);
+            var inner = args[0].Substring(open + 1, args[0].Length - open - 2);
+            var ctorArgs = inner.Length == 0 ? new List<string>() : inner.Split(',').ToList();
+            var errors = new ApplicationStateInfo();
+            var target = Call(man, type.GetConstructors().Cast<MethodBase>(), ctorArgs, errors, null, out var _)
+                         ?? throw new ArgumentException("no constructor of " + typeName + " taking " + ctorArgs.Count + " argument(s)");
+            Console.WriteLine("new " + type.Name + "(" + inner + ")");
+            var calls = new List<List<string>>();
+            foreach (var a in args.Skip(1))
+                if (a.StartsWith(".", StringComparison.Ordinal)) calls.Add(new List<string> { a.Substring(1) });
+                else if (calls.Count > 0) calls.Last().Add(a);
+            foreach (var c in calls)
+            {
+                var result = Call(man, type.GetMethods(BindingFlags.Public | BindingFlags.Instance).Where(m => m.Name == c[0]), c.Skip(1).ToList(), errors, target, out var found);
+                if (!found) throw new ArgumentException("no method " + c[0] + " of " + typeName + " taking " + (c.Count - 1) + " argument(s)");
+                Console.WriteLine("." + c[0] + " = " + Show(result));
+            }
+            if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
+            return 0;
+        }
+
+        private static object Call(Mandant man, IEnumerable<MethodBase> candidates, List<string> values, ApplicationStateInfo errors, object target, out bool found)
+        {
+            foreach (var m in candidates)
+            {
+                var ps = m.GetParameters();
+                var own = ps.Where(p => !IsHostParameter(p.ParameterType)).ToList();
+                if (values.Count < own.Count(p => !p.IsOptional) || values.Count > own.Count) continue;
+                int next = 0;
+                object[] call;
+                try
+                {
+                    call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
+                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
+                }
+                catch (Exception e) when (e is FormatException || e is ArgumentException || e is InvalidCastException || e is OverflowException)
+                {
+                    continue;
+                }
+                found = true;
+                return m is ConstructorInfo ci ? ci.Invoke(call) : m.Invoke(target, call);
+            }
+            found = false;
+            return null;
         }
 
         private static object InvokeCore(Mandant man, List<string> args, bool nested)
@@ -321,12 +381,15 @@ namespace RenlarexHost
             }
             if (s.StartsWith("{") && s.EndsWith("}"))
             {
-                // an object: {Property=value;Property=value}
+                // an object: {Property=value;Property=value} (public properties or fields)
                 var obj = Activator.CreateInstance(t);
                 foreach (var kv in Pairs(s.Substring(1, s.Length - 2).Split(';')))
                 {
-                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) ?? throw new ArgumentException(t.Name + " has no property " + kv.Key);
-                    pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    var pi = t.GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    var fi = pi == null ? t.GetField(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) : null;
+                    if (pi == null && fi == null) throw new ArgumentException(t.Name + " has no property " + kv.Key);
+                    if (pi != null) pi.SetValue(obj, Convert(kv.Value, pi.PropertyType));
+                    else fi.SetValue(obj, Convert(kv.Value, fi.FieldType));
                 }
                 return obj;
             }
@@ -340,9 +403,11 @@ namespace RenlarexHost
             if (o is string s) return "\"" + s + "\"";
             if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
-            if (o.GetType().IsClass && o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true)
+            if (o.GetType().IsClass && (o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true || o is Renlarex.OfficeLine.Data.Entities.EntityItem))
                 return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
-                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))) + "}";
+                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))
+                                                                 .Concat(o.GetType().GetFields().Where(f => f.FieldType.IsValueType || typeof(IEnumerable).IsAssignableFrom(f.FieldType))
+                                                                 .Select(f => f.Name + "=" + Show(f.GetValue(o))))) + "}";
             return System.Convert.ToString(o, CultureInfo.InvariantCulture);
         }
 
