@@ -4,6 +4,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
+using Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions;
 using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace belnetor.Sage100.Integration.Telrirel

@@ -10,6 +10,10 @@ namespace Renlarex.Core.Tools
         private readonly Mandant _man;
         public PropertyManager(Mandant man) { _man = man; }
 
+        /// <summary>The company settings that hold for every user.</summary>
+        public MandantProperties PropertiesAllUsers => _all ?? (_all = new MandantProperties(this));
+        private MandantProperties _all;
+
         public object GetValue(int id)
         {
             using (var cmd = _man.MainDevice.GenericConnection.Connection.CreateCommand())
@@ -25,9 +29,6 @@ namespace Renlarex.Core.Tools
 
         public object GetValue(int id, bool allUsers) => GetValue(id);
         public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
-
-        /// <summary>The company settings that hold for every user.</summary>
-        public MandantProperties PropertiesAllUsers => new MandantProperties(this);
 
         public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
         public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));

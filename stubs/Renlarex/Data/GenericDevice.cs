@@ -12,11 +12,20 @@ using SqlServerStandIn;
 
 namespace Renlarex.OfficeLine.Data
 {
+    [Flags]
     public enum GenericReaderBehaviour
     {
         Default = 0,
         SingleRow = 1,
-        SingleResult = 2
+        SingleResult = 2,
+        CloseConnection = 4,
+        ExecuteCommand = 8,
+        Firehose = 16,
+        Keyset = 32,
+        NoLocking = 64,
+        NoLocks = 128,
+        NonTransactional = 256,
+        ReadUncommited = 512
     }
 
     /// <summary>The ADO.NET side of a device: the real connection and its open transaction.</summary>
@@ -110,15 +119,10 @@ namespace Renlarex.OfficeLine.Data
         string DynamicSql { get; }
     }
 
-    public interface IGenericReader : IDataReader
+    public interface IGenericReader : IDataReader, IGenericRecord
     {
-        object GetValue(string name);
         bool HasRows { get; }
-        string GetString(string name);
-        short GetInt16(string name);
-        int GetInt32(string name);
-        decimal GetDecimal(string name);
-        bool GetDBBoolean(string name);
+        object GetValue(string name);
         /// <summary>True when the result has a column of that name.</summary>
         bool Contains(string name);
     }
@@ -210,7 +214,7 @@ namespace Renlarex.OfficeLine.Data
         public object ExecuteScalar(IGenericCommand cmd) => cmd.DbCommand.ExecuteScalar();
 
         /// <summary>A recordset over the rows of the query, positioned on the first row.</summary>
-        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(NewCommand(sql));
+        public IGenericRecordset OpenRecordset(string sql) => new GenericRecordset(this, NewCommand(sql));
         public IGenericRecordset OpenRecordset(string sql, bool readOnly) => OpenRecordset(sql);
 
         public void Dispose()
@@ -289,6 +293,19 @@ namespace Renlarex.OfficeLine.Data
     {
         private readonly IDataReader _r;
         public GenericReader(IDataReader r) { _r = r; }
+        public bool HasRows => !(_r is DbDataReader d) || d.HasRows;
+        private object V(string name) => _r[name];
+        public bool IsDBNull(string name) => Renlarex.Core.Tools.ConversionHelper.IsNullValue(V(name));
+        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(V(name));
+        public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(V(name));
+        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(V(name));
+        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(V(name));
+        public double GetDouble(string name) => Renlarex.Core.Tools.ConversionHelper.ToDouble(V(name));
+        public DateTime GetDateTime(string name) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(V(name));
+        public bool GetBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(V(name));
+        public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(V(name));
+        public DateTime? GetNullableDateTime(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (DateTime?)null : Renlarex.Core.Tools.ConversionHelper.ToDateTime(v); }
+        public decimal? GetNullableDecimal(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (decimal?)null : Renlarex.Core.Tools.ConversionHelper.ToDecimal(v); }
         public object this[int i] => _r[i];
         public object this[string name] => _r[name];
         public int Depth => _r.Depth;
@@ -320,17 +337,10 @@ namespace Renlarex.OfficeLine.Data
         public object GetValue(int i) => _r.GetValue(i);
         public object GetValue(string name) => _r[name];
         public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
-        public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(_r[name]);
         public int GetValues(object[] values) => _r.GetValues(values);
         public bool IsDBNull(int i) => _r.IsDBNull(i);
         public bool NextResult() => _r.NextResult();
         public bool Read() => _r.Read();
-        public bool HasRows => ((System.Data.Common.DbDataReader)_r).HasRows;
-        private object Named(string name) { var v = _r[name]; return v is DBNull ? null : v; }
-        public int GetInt32(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt32(Named(name));
-        public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(Named(name));
-        public decimal GetDecimal(string name) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(Named(name));
-        public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(Named(name));
     }
 
     /// <summary>Single-value lookups: SELECT field FROM table WHERE clause.</summary>
@@ -372,5 +382,19 @@ namespace Renlarex.OfficeLine.Data
         public bool GetBoolean(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where));
         public decimal GetDecimal(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where));
         public DateTime GetDateTime(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where));
+
+        // With a default: the value when no row (or NULL) is found.
+        public short GetInt16(string field, string table, string where, short defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where) ?? defaultValue);
+        public bool GetBoolean(string field, string table, string where, bool defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where) ?? defaultValue);
+        public decimal GetDecimal(string field, string table, string where, decimal defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where) ?? defaultValue);
+        public DateTime GetDateTime(string field, string table, string where, DateTime defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where) ?? defaultValue);
+
+        /// <summary>SELECT SUM(field) FROM table WHERE where; 0 when nothing matches.</summary>
+        public decimal Sum(string field, string table, string where)
+        {
+            var sb = new StringBuilder("SELECT SUM(").Append(field).Append(") FROM ").Append(table);
+            if (!string.IsNullOrWhiteSpace(where)) sb.Append(" WHERE ").Append(where);
+            return Renlarex.Core.Tools.ConversionHelper.ToDecimal(_conn.NewCommand(sb.ToString()).ExecuteScalar());
+        }
     }
 }

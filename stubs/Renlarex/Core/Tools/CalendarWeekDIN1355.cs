@@ -6,15 +6,22 @@ namespace Renlarex.Core.Tools
 {
     public struct CalendarWeekDIN1355
     {
+        public CalendarWeekDIN1355(int year, int week)
+        {
+            Year = year;
+            Week = week;
+        }
+
         public int Year { get; private set; }
         public int Week { get; private set; }
+        /// <summary>The week as yyyyww, e.g. 202651.</summary>
         public int ToInt32 => Year * 100 + Week;
 
         public static CalendarWeekDIN1355 FromDate(DateTime date)
         {
             // the week belongs to the year of its Thursday
             var thursday = date.Date.AddDays(3 - ((int)date.DayOfWeek + 6) % 7);
-            return new CalendarWeekDIN1355 { Year = thursday.Year, Week = (thursday.DayOfYear - 1) / 7 + 1 };
+            return new CalendarWeekDIN1355(thursday.Year, (thursday.DayOfYear - 1) / 7 + 1);
         }
     }
 }
