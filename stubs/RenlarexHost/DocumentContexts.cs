@@ -34,6 +34,22 @@ namespace RenlarexHost
             if (pos != null && args.ContainsKey("Position")) pos.Bag.ShortValues["IsSelected"] = -1;
             var container = new DataContainer();
             foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) container.Fill(kv.Key.Substring(10), kv.Value);
+            if (name.StartsWith("PrintVK", StringComparison.Ordinal) || name.StartsWith("PrintEK", StringComparison.Ordinal))
+            {
+                // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO
+                // stand-in), the document and the position
+                var mode = name.Substring(5, 2);
+                var print = new GarritixContextEngine(man, id);
+                if (args.TryGetValue("PrintDataBase", out var file))
+                {
+                    var engine = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("DAO.DBEngine", false)).FirstOrDefault(t => t != null)
+                                 ?? throw new ArgumentException("PrintDataBase needs the DAO stand-in (stubs/DAO) beside the plug-in");
+                    print.Bag.ObjectValues["Print" + mode + "DataBase"] = engine.GetMethod("OpenDatabase").Invoke(Activator.CreateInstance(engine), new object[] { file, null, null, null });
+                }
+                print.Bag.ObjectValues["Print" + mode + "Beleg"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg);
+                if (pos != null) print.Bag.ObjectValues["Print" + mode + "Position"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBelegPosition(pos);
+                return print;
+            }
             switch (id)
             {
                 case L.VKBelegLoad:
@@ -44,15 +60,24 @@ namespace RenlarexHost
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
                 case L.VKBelegPositionClone:
                 case L.VKBelegPositionCopyValues:
+                case L.PositionsKopieren_VK_rechterlinker:
+                case L.PositionsKopieren_VK_rechterOrderer:
+                case L.PositionsKopieren_EK_rechterlinker:
+                case L.PositionsKopieren_EK_rechterOrderer:
                     var copy = pos == null ? null : new BelegPosition(beleg) { Positionstyp = pos.Positionstyp, Artikelnummer = pos.Artikelnummer, AuspraegungsHandle = pos.AuspraegungsHandle, Bezeichnung1 = pos.Bezeichnung1, Mengeneinheit = pos.Mengeneinheit, Menge = pos.Menge, MengeBasis = pos.MengeBasis, Einzelpreis = pos.Einzelpreis };
                     if (copy != null) beleg.Positionen.Add(copy);
                     return new GarritixContextBelegPositionCopy(man, id, pos, copy);
+                case L.VK_POS_Zeile_Neu:
+                case L.POS_NEU_EK_Zeile:
                 case L.VKBelegPositionLoadForTransform:
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
+                case L.VerkaufBelegToLieferschein:
+                case L.BelegeVkToLs:
+                    return new GarritixContextBelegTransform(man, id, beleg, 0);
                 case L.VKBelegProxyServiceCall:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc) ? sc : string.Empty);
                 case L.VKBelegPositionProxyBelegPositionToContainerPosition:
@@ -60,6 +85,46 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.VKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                // the document-control (Belegsteuerung) events: QuellBelID=<source document>
+                case L.Vorgang_nach_Übernehmen:
+                case L.Angebot_nach_Übernehmen:
+                    return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var q1) ? int.Parse(q1, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg);
+                case L.Beleg_nach_Übernehmen:
+                case L.Bestellung_nach_Übernehmen:
+                    return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
+                case L.Lieferavis_Beleg_nach_Übernehmen:
+                case L.Lieferschein_Beleg_nach_Übernehmen:
+                    var quelle = args.TryGetValue("QuellBelID", out var q2) ? int.Parse(q2, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
+                    var quellbeleg = new Beleg(man, beleg.Erfassungsart);
+                    return new GarritixContextBelegProxyAfterTransform(beleg, quelle, quellbeleg.Load(quelle) ? quellbeleg : null);
+                case L.Lieferavis_Vorgang_Position_nach_Übernehmen:
+                case L.Bestell_Angebot_Position_nach_Übernehmen:
+                case L.Vorgang_Position_Artikel_setzen:
+                case L.Vorgang_Position_Neuberechnen:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.Beleg_Positionen_kopieren:
+                case L.Beleg_Positionen_klonen:
+                    var kopie = pos == null ? null : new BelegPosition(beleg) { Positionstyp = pos.Positionstyp, Artikelnummer = pos.Artikelnummer, AuspraegungsHandle = pos.AuspraegungsHandle, Bezeichnung1 = pos.Bezeichnung1, Mengeneinheit = pos.Mengeneinheit, Menge = pos.Menge, MengeBasis = pos.MengeBasis, Einzelpreis = pos.Einzelpreis };
+                    if (kopie != null) beleg.Positionen.Add(kopie);
+                    return new GarritixContextBelegPositionCopy(man, id, pos, kopie);
+                case L.Beleg_Prüfen:
+                    return new GarritixContextBelegBeforeSave(man, id, beleg);
+                case L.Beleg_Service_Call:
+                case L.Beleg_Service_nach_Call:
+                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc2) ? sc2 : string.Empty);
+                case L.BelegBelegProxyBelegToContainerVk:
+                    PrintContainer = container;
+                    return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
+                case L.BelegBelegProxyContainerToBelegEk:
+                    return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
+                case L.EKBelegPositionProxyBelegPositionToContainerPosition:
+                    PrintContainer = container;
+                    return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
+                case L.EKBelegPositionProxyContainerPositionToBelegPosition:
+                    return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                case L.PelriroUebergabeVk:
+                    // the invoice as the hand-over to accounting builds it: booked on the document date in its period
+                    return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -1940,6 +1940,27 @@ CREATE TABLE USysUserPreferences (
     PRIMARY KEY (UserName, Application, Section, Form, Name)
 )
 GO
+-- 011 belnetorOfficeLineIntegration: bills of resources of production (variants).
+CREATE TABLE ELBELORPpsRessourcenKopf (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    Variante varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    [Status] varchar(1) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    DimText varchar(255) NULL,
+    Zeichnungsnummer varchar(255) NULL,
+    Memo varchar(max) NULL,
+    LosVon decimal(21,8) NULL,
+    LosBis decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungID)
+)
+GO
+-- 011: the user's e-mail address (sender of BasicFunctions.SendMail when none is given).
+ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
+GO
 
 -- 188 RenlarexOfficeLinePpsRueckmeldun (production feedback engine) and its host stand-ins (stock bookings, shift calendar)
 ALTER TABLE ELBELORPpsRueckmeldungen ADD BatchID int NULL
@@ -2192,6 +2213,306 @@ GO
 -- 001 belnetor.AbsatzplanKI: movement types that count for the sales-plan forecast
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
+GO
+
+-- 135/127 belnetor.OfficeLine.Wawi.Verleihung (rental): user fields of articles, document types, documents and
+-- positions; the accounting tables the booking automat stand-in (Pelriro.Buchungsautomat) and the account managers use
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstVerleihartikel smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerleihungPartiepflicht smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_VerleihBewegungsartKennung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_VerleihBewegungsartKennung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_VerleihJobID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_VerleihJobID int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_VerleihBuchungID int NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_VerleihBuchungID int NULL
+GO
+CREATE TABLE ELBELORBuchungssitzungen (
+    Mandant smallint NOT NULL,
+    Handle int NOT NULL,
+    Periode int NULL,
+    Bezeichnung varchar(255) NULL,
+    Datum datetime NULL,
+    Journal smallint NULL,
+    Benutzer varchar(255) NULL,
+    IstOffen smallint NULL,
+    PRIMARY KEY (Mandant, Handle)
+)
+GO
+CREATE TABLE ELBELORBuchungsjournal (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    SitzungsHandle int NULL,
+    Journal smallint NULL,
+    Periode int NULL,
+    BelegDatum datetime NULL,
+    BuchungsDatum datetime NULL,
+    BelegNummer varchar(255) NULL,
+    BuchungsText varchar(255) NULL,
+    KontoSoll varchar(255) NULL,
+    KontoHaben varchar(255) NULL,
+    Betrag decimal(21,8) NULL,
+    BetragEW decimal(21,8) NULL,
+    Attribut int NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+CREATE TABLE ELBELORKostenbuchungen (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Kostenstelle varchar(255) NULL,
+    Kostentraeger varchar(255) NULL,
+    Betrag decimal(21,8) NULL,
+    BetragEW decimal(21,8) NULL
+)
+GO
+CREATE TABLE ELBELOROffenePosten (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    OPNummer varchar(255) NULL,
+    Kto varchar(255) NULL,
+    KontoTyp smallint NULL,
+    Betrag decimal(21,8) NULL,
+    Datum datetime NULL
+)
+GO
+CREATE TABLE ELBELORFestkonten (
+    Mandant smallint NOT NULL,
+    Typ smallint NOT NULL,
+    AbPeriode int NOT NULL,
+    Kto varchar(255) NULL,
+    PRIMARY KEY (Mandant, Typ, AbPeriode)
+)
+GO
+CREATE TABLE ELBELORSachkonten (
+    Mandant smallint NOT NULL,
+    Kto varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    KtoArt varchar(255) NULL,
+    Preset varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kto)
+)
+GO
+CREATE TABLE ELBELORKostenstellen (
+    Mandant smallint NOT NULL,
+    Kostenstelle varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kostenstelle)
+)
+GO
+CREATE TABLE ELBELORKostentraeger (
+    Mandant smallint NOT NULL,
+    Kostentraeger varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kostentraeger)
+)
+GO
+GO
+-- 036 (framework contracts: contracts, their lines and linked order lines, text blocks, text update of document lines),
+-- 045/183 (sales plans of the planning engine with their positions, user mail/description): ERP tables.
+GO
+CREATE TABLE ELBELORRahmenvertrag (
+    Id int NOT NULL,
+    Mandant smallint NOT NULL,
+    Typ varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Kto varchar(255) NULL,
+    Rahmenmenge decimal(19,6) NULL,
+    Rahmenpreis decimal(19,6) NULL,
+    Wkz varchar(255) NULL,
+    Vertragsbeginn datetime NULL,
+    Vertragsende datetime NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    Belegnummer int NULL,
+    Ueberbuchbar smallint NULL,
+    IstBeendet smallint NULL,
+    Erstellt datetime NULL,
+    ErstelltBearbeiter varchar(255) NULL,
+    Geaendert datetime NULL,
+    GeaendertBearbeiter varchar(255) NULL,
+    Beendetdatum datetime NULL,
+    IstAbrufErstellt smallint NULL,
+    BelIdAbruf int NULL,
+    VertragsnummerExtern varchar(255) NULL,
+    Aktiv smallint NULL,
+    MengeneinheitVKEK varchar(255) NULL,
+    VerpackungseinheitVKEK varchar(255) NULL,
+    PreiseinheitVKEK smallint NULL,
+    UmrechnungsfaktorVKEK decimal(19,6) NULL,
+    UmrechnungsfaktorVPVKEK decimal(19,6) NULL,
+    Mindestbestellmenge decimal(19,6) NULL,
+    Wiederbeschaffungszeit smallint NULL,
+    Vorgangsverhalten smallint NULL,
+    Dispoverhalten smallint NULL,
+    Rahmenvertragstext varchar(max) NULL,
+    Dimensionstext varchar(255) NULL,
+    Langtext varchar(max) NULL,
+    Werkschluessel varchar(255) NULL,
+    Abladestelle varchar(255) NULL,
+    VorschauzeitWochen int NULL,
+    ProtokollschwelleProzent decimal(19,6) NULL,
+    NullstellungDatum datetime NULL,
+    Vortragsmenge decimal(19,6) NULL,
+    RahmenvertragstextHTML varchar(max) NULL,
+    RahmenvertragstextRTF varchar(max) NULL,
+    DimensionstextHTML varchar(max) NULL,
+    DimensionstextRTF varchar(max) NULL,
+    LangtextHTML varchar(max) NULL,
+    LangtextRTF varchar(max) NULL,
+    DFUErstellung int NULL,
+    Anlieferintervall int NULL,
+    Abruftag int NULL,
+    StapelId int NULL,
+    Fertigungsfreigabe int NULL,
+    Materialfreigabe int NULL,
+    Verwendungsschluessel varchar(255) NULL,
+    Kontierungssschluessel varchar(255) NULL,
+    BelIdLetzterEingang int NULL,
+    LetzterEingangErfassung datetime NULL,
+    MengeLetzterEingang decimal(19,6) NULL,
+    ZeichenKunde varchar(255) NULL,
+    Eingangsfortschrittszahl decimal(19,6) NULL,
+    BelIdAbrufAlt int NULL,
+    PRIMARY KEY (Mandant, Id)
+)
+GO
+CREATE TABLE ELBELORRahmenvertragPositionen (
+    RavPosId int NOT NULL,
+    Mandant smallint NOT NULL,
+    RahmenId int NULL,
+    PosType smallint NULL,
+    Datum datetime NULL,
+    Menge decimal(19,6) NULL,
+    GGGeplant decimal(19,6) NULL,
+    IstErledigt smallint NULL,
+    Abrufnummer varchar(255) NULL,
+    Norm varchar(255) NULL,
+    Kennzeichen varchar(255) NULL,
+    AnlageArtId smallint NULL,
+    Terminart int NULL,
+    DatumVDA4905 varchar(255) NULL,
+    DatumVDA4905Text varchar(255) NULL,
+    PRIMARY KEY (Mandant, RavPosId)
+)
+GO
+CREATE TABLE ELBELORRahmenvertragPosVorgaenge (
+    Mandant smallint NOT NULL,
+    RavPosId int NOT NULL,
+    VorPosId int NOT NULL,
+    PRIMARY KEY (Mandant, RavPosId, VorPosId)
+)
+GO
+CREATE TABLE ELBELORTextbausteine (
+    Textbaustein varchar(255) NOT NULL,
+    Klasse smallint NOT NULL,
+    Sprache varchar(255) NOT NULL,
+    [Text] varchar(max) NULL,
+    TextHTML varchar(max) NULL,
+    TextRTF varchar(max) NULL,
+    PRIMARY KEY (Textbaustein, Klasse, Sprache)
+)
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Langtext varchar(max) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD LangtextHTML varchar(max) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD LangtextRTF varchar(max) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Langtext varchar(max) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD LangtextHTML varchar(max) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD LangtextRTF varchar(max) NULL
+GO
+-- The ERP lets the code update the texts of its document lines through the KHK* views.
+CREATE TRIGGER KHKVKBelegePositionen_UpdateText INSTEAD OF UPDATE ON KHKVKBelegePositionen
+BEGIN
+    UPDATE ELBELORVKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+CREATE TRIGGER KHKEKBelegePositionen_UpdateText INSTEAD OF UPDATE ON KHKEKBelegePositionen
+BEGIN
+    UPDATE ELBELOREKBelegePositionen SET Langtext = NEW.Langtext, LangtextHTML = NEW.LangtextHTML, LangtextRTF = NEW.LangtextRTF WHERE Mandant = OLD.Mandant AND BelPosID = OLD.BelPosID;
+END
+GO
+ALTER TABLE ELBELORArtikelplanung ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD Bezeichnung2 varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD Intervallart smallint NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD Absatzzeitpunkt smallint NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD Aktiv smallint NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD AngelegtVon varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD AngelegtAm datetime NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD GeaendertVon varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelplanung ADD GeaendertAm datetime NULL
+GO
+CREATE TABLE ELBELORArtikelplanungPositionen (
+    Mandant smallint NOT NULL,
+    PlanPosID int NOT NULL,
+    PlanID int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Artikelgruppe varchar(255) NULL,
+    Datum datetime NULL,
+    MengeBasis0 decimal(19,6) NULL,
+    AngelegtVon varchar(255) NULL,
+    AngelegtAm datetime NULL,
+    GeaendertVon varchar(255) NULL,
+    GeaendertAm datetime NULL,
+    PRIMARY KEY (Mandant, PlanPosID)
+)
+GO
+ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
+GO
+ALTER TABLE USysSecurityUser ADD Description varchar(255) NULL
+-- 048/049 (Belegsteuerung): accessory links of an article (purchase accessory lines) and their quantity/price tiers
+CREATE TABLE ELBELORArtikelZubehoer (
+    ZubehoerID int NOT NULL,
+    Mandant smallint NOT NULL,
+    UrsprungsArt smallint NULL,
+    Ursprungsnummer varchar(50) NULL,
+    UrsprungsAuspraegungID int NULL,
+    ZubehoerArt smallint NULL,
+    Zubehoernummer varchar(50) NULL,
+    ZubehoerAuspraegungID int NULL,
+    Automatisch smallint NOT NULL DEFAULT 0,
+    Mengenberechnung smallint NULL,
+    MengenFaktor decimal(18,6) NULL,
+    Basismengeneinheit varchar(20) NULL,
+    Preisgrundlagen smallint NULL,
+    ManuellerPreis decimal(18,6) NULL,
+    PreislisteID int NOT NULL DEFAULT 0,
+    PRIMARY KEY (Mandant, ZubehoerID)
+)
+GO
+CREATE TABLE ELBELORArtikelZubehoerStaffel (
+    ZubehoerID int NOT NULL,
+    Mandant smallint NOT NULL,
+    Staffelart smallint NOT NULL DEFAULT 0,
+    UrsprungMengePreis decimal(18,6) NOT NULL,
+    ZubehoerMenge decimal(18,6) NULL
+)
 GO
 -- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
 ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL

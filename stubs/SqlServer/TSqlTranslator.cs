@@ -34,11 +34,14 @@ namespace SqlServerStandIn
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
         private static readonly Regex SysObjects = new Regex(@"\bsys\.objects\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
+        // datetime minus days as the last argument of DATEDIFF: DATEDIFF(WEEK, 0, MIN(d)-1) (SQLite would subtract from the text)
+        private static readonly Regex DateDiffMinusDays = new Regex(@"(\bDATEDIFF\s*\(\s*\w+\s*,\s*[^,()]+,\s*)((?:MIN|MAX)\s*\(\s*[\w.\[\]]+\s*\)|[\w.\[\]]+)\s*-\s*(\d+)(?=\s*\))", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
         private static readonly Regex DeleteWithoutFrom = new Regex(@"(^|;)(\s*)DELETE\s+(?!FROM\b)(\[?\w+\]?)(?=\s+WHERE\b|\s*;|\s*$)", Opt);
         private static readonly Regex CreateTable = new Regex(@"^\s*CREATE\s+TABLE\b", Opt);
+        private static readonly Regex AlterTable = new Regex(@"^\s*ALTER\s+TABLE\b", Opt); // ALTER TABLE … ADD c varchar(max)
         private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
-        private static readonly Regex CharType = new Regex(@"\b(N?VARCHAR|N?CHAR|N?TEXT)\b(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt);
+        private static readonly Regex CharType = new Regex(@"(?<!\[)\b(N?VARCHAR|N?CHAR|N?TEXT)\b(?!\])(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt); // not a [bracketed] column name such as [Text]
         private static readonly Regex Clustered = new Regex(@"\b(?:NON)?CLUSTERED\b", Opt);
         private static readonly Regex OnPrimary = new Regex(@"\b(?:ON|TEXTIMAGE_ON)\s+\[?PRIMARY\]?", Opt);
         private static readonly Regex LeftRightCall = new Regex(@"\b(LEFT|RIGHT)\s*\(", Opt);
@@ -59,6 +62,7 @@ namespace SqlServerStandIn
             code = Dbo.Replace(code, "");
             code = ScopeIdentity.Replace(code, "last_insert_rowid()");
             code = RowCount.Replace(code, "changes()");
+            code = DateDiffMinusDays.Replace(code, "$1DATEADD(day, -$3, $2)");
             code = DatePartFunc.Replace(code, m => m.Groups[1].Value + "('" + m.Groups[2].Value.ToLowerInvariant() + "',");
             code = ConcatAfterLiteral.Replace(code, m => Mark + m.Groups[1].Value + Mark + " ||");
             code = ConcatBeforeLiteral.Replace(code, m => "|| " + Mark + m.Groups[1].Value + Mark);
@@ -76,6 +80,7 @@ namespace SqlServerStandIn
             code = RewriteCast(code);
             code = MoveTop(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
+            if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
             if (CreateTable.IsMatch(code))
             {
                 code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");

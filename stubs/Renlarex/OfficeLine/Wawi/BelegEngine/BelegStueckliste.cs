@@ -7,7 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class BelegStueckliste
     {
-        public BelegStueckliste Parent { get; set; }
+        /// <summary>The document position the parts list belongs to.</summary>
+        public BelegPosition Parent { get; set; }
         public int Handle { get; set; }
         public int BelegHandle { get; set; }
         public int VorgangspositionStuecklisteHandle { get; set; }
@@ -15,6 +16,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Artikelnummer { get; set; }
         public int AuspraegungsHandle { get; set; }
         public decimal Einzelpreis { get; set; }
+        public short EinzelpreisNks { get; set; } = 2;
+        public decimal Gesamtpreis { get; set; }
+        public decimal GesamtpreisInternEW { get; set; }
+        public int PositionsHandle { get; set; }
+        public int Referenz { get; set; }
+        public int Sortierung { get; set; }
         public bool IstEinzelpreisManuell { get; set; }
         public decimal MengeBasis { get; set; }
         public short MengeBasisNks { get; set; } = 3;

@@ -59,7 +59,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
-        public Message Message { get; set; }
+        public Renlarex.OfficeLine.Wawi.Basic.Message Message { get; set; }
 
         /// <summary>
         /// Books the movement. False with Errors filled when the article or a needed bin is unknown, or an issue
