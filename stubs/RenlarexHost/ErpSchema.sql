@@ -2565,3 +2565,6 @@ ALTER TABLE ELBELORAdressen ADD USER_Zentrale varchar(255) NULL
 GO
 ALTER TABLE ELBELORAdressen ADD USER_intZentrale varchar(255) NULL
 GO
+-- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
+ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL
+GO
