@@ -2483,9 +2483,8 @@ CREATE TABLE ELBELORArtikelplanungPositionen (
     PRIMARY KEY (Mandant, PlanPosID)
 )
 GO
-ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
-GO
 ALTER TABLE USysSecurityUser ADD Description varchar(255) NULL
+GO
 -- 048/049 (Belegsteuerung): accessory links of an article (purchase accessory lines) and their quantity/price tiers
 CREATE TABLE ELBELORArtikelZubehoer (
     ZubehoerID int NOT NULL,
