@@ -1,6 +1,7 @@
 ' The add-on's enumerations under belnetor.OfficeLine.Integration.abaEnum, which 012, 015, 019, 129, 140, 143 and 147
 ' name and no folder defines. The print mode (property 40029) is known under the names of several versions: names of
-' one value mean the same split between the print add-in and the report engine.
+' one value mean the same split between the print add-in and the report engine. Release status, weights, dimensions
+' and layers are those of pallets and batches (129 and the RENROZO folders).
 Public Class abaEnum
 
     ''' <summary>How reports are printed (property 40039: -1 = Excel).</summary>
@@ -30,6 +31,37 @@ Public Class abaEnum
         ReportEngine_KD = PrintBoth
         ''' <summary>The report engine decides.</summary>
         Auto = 4
+    End Enum
+
+    ''' <summary>Release status of a pallet or batch.</summary>
+    Public Enum abaFREIGABE_STATUS
+        UNBEKANNT = 0
+        FREIGEGEBEN = 1
+        GESPERRT = 2
+        SONDERFREIGABE = 3
+    End Enum
+
+    ''' <summary>Which weight of a pallet a value is.</summary>
+    Public Enum Gewichtsangaben
+        Brutto = 0
+        Bruttogewicht = Brutto
+        Netto = 1
+        Nettogewicht = Netto
+        Tara = 2
+        Taragewicht = Tara
+    End Enum
+
+    ''' <summary>Which length of a pallet a value is.</summary>
+    Public Enum Massangaben
+        Laenge = 0
+        Breite = 1
+        Hoehe = 2
+    End Enum
+
+    ''' <summary>Which layer figure of a pallet a value is.</summary>
+    Public Enum Lagenangaben
+        AnzahlLagen = 0
+        AnzahlIEKartonProLage = 1
     End Enum
 
 End Class
