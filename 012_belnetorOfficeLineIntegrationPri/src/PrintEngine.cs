@@ -15,7 +15,6 @@ using Renlarex.Shared.ApplicationServer;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.ReportViewerControl;
 using Renlarex.Shared.ServiceModel;
-using DataComparison = Renlarex.Shared.RealTimeData.Common.Enumerations.DataComparison;
 using DataTypeSimple = Renlarex.Shared.RealTimeData.Common.Enumerations.DataTypeSimple;
 
 namespace belnetor.OfficeLine.Integration.Print

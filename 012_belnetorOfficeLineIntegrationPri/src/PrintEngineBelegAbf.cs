@@ -10,6 +10,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using static belnetor.OfficeLine.Integration.abaEnum;
+using static belnetor.OfficeLine.Integration.Print.abaEnum;
 
 namespace belnetor.OfficeLine.Integration.Print
 {

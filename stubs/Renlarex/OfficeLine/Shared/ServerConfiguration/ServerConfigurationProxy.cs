@@ -13,7 +13,7 @@ namespace Renlarex.OfficeLine.Shared.ServerConfiguration
         }
     }
 
-    public class SDataEndpoint
+    public class SDataEndpoint : Renlarex.Shared.ServiceModel.IEndpoint
     {
         public SDataEndpoint(string address, bool useIntegratedSecurity)
         {
