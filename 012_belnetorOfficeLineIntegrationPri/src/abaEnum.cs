@@ -28,7 +28,8 @@ namespace belnetor.OfficeLine.Integration.Print
             /// </summary>
             OhneExport = 0,        
             Immer = 1,
-            Kundenbezogen = 2
+            Kundenbezogen = 2,
+            ExportKdAbhaengig = Kundenbezogen
         }
 
         #endregion

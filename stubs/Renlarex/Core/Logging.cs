@@ -14,6 +14,9 @@ namespace Renlarex.Core.Logging
         void Error(string message, params object[] args);
         void Critical(string message, params object[] args);
         void LogTime(string measurement, long start);
+        /// <summary>The older host's names of Error and Verbose (012 calls them).</summary>
+        void LogError(string message, params object[] args);
+        void LogVerbose(string message, params object[] args);
     }
 
     public static class LogManager
@@ -51,6 +54,8 @@ namespace Renlarex.Core.Logging
             public void Warning(string message, params object[] args) => Write("Warning", _group, Name(args), message);
             public void Error(string message, params object[] args) => Write("Error", _group, Name(args), message);
             public void Critical(string message, params object[] args) => Write("Critical", _group, Name(args), message);
+            public void LogError(string message, params object[] args) => Error(message, args);
+            public void LogVerbose(string message, params object[] args) => Verbose(message, args);
             public void LogTime(string measurement, long start)
             {
                 var ms = (System.Diagnostics.Stopwatch.GetTimestamp() - start) * 1000 / System.Diagnostics.Stopwatch.Frequency;
