@@ -121,6 +121,8 @@ namespace Renlarex.OfficeLine.Engine
         public PropertyManager PropertyManager { get; }
         public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
         public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));
+        public KontenManager KontenManager => new KontenManager(this);
+        public FestkontenManager FestkontenManager => new FestkontenManager(this);
         private PeriodenManager _periodenManager;
         private WaehrungsManager _waehrungsManager;
 
@@ -138,8 +140,8 @@ namespace Renlarex.OfficeLine.Engine
         public bool IsLicenseTokenActive(string token) => false;
         public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
-        /// <summary>The name of the company's database (the SQLite file's name without extension).</summary>
-        public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile);
+        /// <summary>The company's data set as the host names it: "database;company" (database = the SQLite file's name without extension).</summary>
+        public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile) + ";" + Id;
         public TranslationService TranslationService { get; } = new TranslationService();
 
         /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>

@@ -20,22 +20,30 @@ namespace Renlarex.OfficeLine.Wawi.Basic
             Console.WriteLine(line);
         }
 
+        /// <summary>Raised by DoMeterInit/DoMeterUpdate/DoMeterRemove (a scheduled task maps them to its progress reports).</summary>
+        public event EventHandler<MeterEventArgs> MeterInit, MeterUpdate, MeterRemove;
+        private int _meterMax;
+
         public void DoMeterInit(string text) => DoMeterInit(text, 0);
         public void DoMeterInit(string text, int max)
         {
             MeterText = text;
             MeterValue = 0;
+            _meterMax = max;
             Write("[meter] " + text);
+            MeterInit?.Invoke(this, new MeterEventArgs(text, max));
         }
         public void DoMeterUpdate() => DoMeterUpdate(null);
         public void DoMeterUpdate(string text)
         {
             MeterValue++;
             Write("[meter " + MeterValue + "] " + (text ?? MeterText));
+            MeterUpdate?.Invoke(this, new MeterEventArgs(text ?? MeterText, _meterMax));
         }
         public void DoMeterRemove()
         {
             Write("[meter done] " + MeterText);
+            MeterRemove?.Invoke(this, new MeterEventArgs(MeterText, _meterMax));
             MeterText = null;
         }
         public void DoStatusSet(string text)
@@ -44,6 +52,8 @@ namespace Renlarex.OfficeLine.Wawi.Basic
             Write("[status] " + text);
         }
         public void DoStatusReset() => Status = null;
+        /// <summary>A message shown to the user (no answer).</summary>
+        public void DoMessageBoxText(string text) => Write("[message] " + text);
 
         /// <summary>A question of the engine: the MessageBox handlers may answer it (Result, a MsgBoxResult value);
         /// unanswered it gets <paramref name="defaultResult"/>. The question and its answer are written like the

@@ -6,11 +6,17 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = 1,
         Artikelposition = Artikel,
         Textinformation = 2,
+        Text = Textinformation,
+        Zusatztext = Textinformation,
         Kommentar = 3,
         Dienstleistung = 4,
         Artikelkalkulation = 5,
         Reserviert = 6,
         TauschAustauschposition = 7,
-        LagerpositionBiotechnologie = 8
+        LagerpositionBiotechnologie = 8,
+        // names of the document control (048)
+        Normal = Artikel,
+        Freitext = 9,
+        Lohn = 10
     }
 }
