@@ -226,7 +226,7 @@ Public Class RahmenvertragsHelper
             If beleg.A0Konto <> Nothing Then
                 ' The detail table is optional. Without it, only a direct account match is
                 ' possible.
-                If DataSchemaHelper.ObjectExists(mandant.MainDevice.RealConnection(), mandant.MainDevice.RealTransaction(), "abaRahmenvertragKtoDetails") Then
+                If belnetor.Sage100.Integration.Data.DataSchemaHelper.ObjectExists(mandant.MainDevice.RealConnection(), mandant.MainDevice.RealTransaction(), "abaRahmenvertragKtoDetails") Then
 
                     'Fall 1: abaRahmenvertragKtoDetails existiert
                     sql = sql & " AND ("

@@ -1472,9 +1472,9 @@ Partial Public Class clsMain
                                                 ' when that is blank. All other quantity types keep
                                                 ' the base unit.
                                                 Select Case mengenart
-                                                    Case Renlarex.OfficeLine.Engine.ArtikelMengenart.Ohne
+                                                    Case ArtikelMengenart.Ohne
                                                         mengeEinheit = _stck.MengeneinheitBasis
-                                                    Case Renlarex.OfficeLine.Engine.ArtikelMengenart.Verpackung
+                                                    Case ArtikelMengenart.Verpackung
                                                         mengeEinheit = _stck.ArtikelItem(Engine.Mandant).Verkaufsmengeneinheit
                                                         If String.IsNullOrWhiteSpace(mengeEinheit) Then
                                                             mengeEinheit = _stck.MengeneinheitBasis
@@ -1492,14 +1492,14 @@ Partial Public Class clsMain
                                                 ' component has no sales unit.
                                                 Dim mengenart As belnetor.Shared.FromSage.ArtikelMengenart = -1
                                                 Select Case _pos.Mengenart
-                                                    Case Renlarex.OfficeLine.Engine.ArtikelMengenart.Ohne
-                                                        mengenart = belnetor.Shared.FromSage.ArtikelMengenart.Ohne
-                                                    Case Renlarex.OfficeLine.Engine.ArtikelMengenart.Verpackung
+                                                    Case ArtikelMengenart.Ohne
+                                                        mengenart = belnetor.Shared.FromSage.ArtikelMengenart.BasisME
+                                                    Case ArtikelMengenart.Verpackung
                                                         If Not String.IsNullOrWhiteSpace(_stck.ArtikelItem(Engine.Mandant).Verkaufsmengeneinheit) Then
                                                             mengenart = belnetor.Shared.FromSage.ArtikelMengenart.Verpackung
                                                         End If
                                                 End Select
-                                                If mengenart = -1 Then mengenart = belnetor.Shared.FromSage.ArtikelMengenart.Ohne
+                                                If mengenart = -1 Then mengenart = belnetor.Shared.FromSage.ArtikelMengenart.BasisME
                                                 _khkwert = ConversionHelper.ToInt16(mengenart)
                                             Case UCase("Menge")
                                                 _khkwert = _stck.MengeFaktor

@@ -1012,7 +1012,7 @@ Partial Public Class clsMain
 								If _stck.MengeneinheitBasis.ToLower <> _pos.Mengeneinheit.ToLower Then
 									Dim calculator As New MengenCalculator(_stck.ArtikelItem(Engine.Mandant))
 									If Not calculator Is Nothing Then
-										menge = calculator.GetMenge(menge, ConversionHelper.ToInt16(_pos.Mengenart), False)
+										menge = calculator.GetMenge(menge, CType(ConversionHelper.ToInt16(_pos.Mengenart), belnetor.Shared.FromSage.ArtikelMengenart), False)
 									End If
 								End If
 								_khkwert = menge

@@ -55,6 +55,8 @@ namespace Renlarex.Core.Tools
             IsNullValue(value) ? string.Empty : Convert.ToString(value, useCurrentCulture ? CultureInfo.CurrentCulture : CultureInfo.InvariantCulture);
 
         public static object ReplaceNullByArgument(object value, object argument) => IsNullValue(value) ? argument : value;
+        public static T ReplaceNullByArgument<T>(object value, T argument) =>
+            IsNullValue(value) ? argument : value is T t ? t : (T)Convert.ChangeType(value, typeof(T), System.Globalization.CultureInfo.InvariantCulture);
         public static object EmptyStringToNull(object value) => IsEmpty(value) ? null : value;
         public static string EmptyStringToNull(string value) => string.IsNullOrEmpty(value) ? null : value;
 

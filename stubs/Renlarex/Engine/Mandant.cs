@@ -121,6 +121,7 @@ namespace Renlarex.OfficeLine.Engine
         public PropertyManager PropertyManager { get; }
         public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
         public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));
+        public UmsatzsteuerManager UmsatzsteuerManager => new UmsatzsteuerManager(this);
         private PeriodenManager _periodenManager;
         private WaehrungsManager _waehrungsManager;
 

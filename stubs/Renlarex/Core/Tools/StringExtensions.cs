@@ -29,5 +29,15 @@ namespace Renlarex.Core.Tools
 
         public static bool Contains(this IEnumerable<string> values, string value, StringComparison comparison) =>
             values != null && values.Any(v => string.Equals(v, value, comparison));
+
+        /// <summary>Every occurrence of <paramref name="oldValue"/> replaced by <paramref name="newValue"/> (unchanged for an empty old value).</summary>
+        public static string CustomReplace(this string value, string oldValue, string newValue)
+        {
+            if (string.IsNullOrEmpty(value) || string.IsNullOrEmpty(oldValue)) return value;
+            return value.Replace(oldValue, newValue ?? string.Empty);
+        }
+
+        /// <summary>The text without leading and trailing white space and ASCII NUL characters ("" for null).</summary>
+        public static string TrimWhiteSpaceAndAsciiNull(this string value) => (value ?? string.Empty).Trim().Trim('\0').Trim();
     }
 }

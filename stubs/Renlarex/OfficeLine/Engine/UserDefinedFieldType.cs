@@ -9,6 +9,7 @@ namespace Renlarex.OfficeLine.Engine
         Number = 4,
         Price = 5,
         Dates = 8,
-        Text = 10
+        Text = 10,
+        String = Text
     }
 }

@@ -15,5 +15,8 @@ namespace Renlarex.OfficeLine.Engine
         public decimal Round(decimal value) => Math.Round(value, Nachkommastellen, MidpointRounding.AwayFromZero);
         public bool IsFloating(int periode, Waehrung eigenwaehrung) => Floating && eigenwaehrung?.Kennzeichen != Kennzeichen;
         public decimal GetRate(short mandant, int periode) => Kurs;
+        /// <summary>A currency with a fixed euro rate (not floating) converts through the euro.</summary>
+        public bool IsEURCompatible(int periode) => !Floating;
+        public decimal RoundCash(decimal value) => Round(value);
     }
 }

@@ -22,6 +22,12 @@ namespace Renlarex.OfficeLine.Engine
 
         public Waehrung GetWaehrung(string kennzeichen) => new Waehrung { Kennzeichen = string.IsNullOrEmpty(kennzeichen) ? Eigen() : kennzeichen };
         public Waehrung GetEigenwaehrung(int periode) => GetWaehrung(Eigen());
+        /// <summary>An amount in <paramref name="fremdwaehrung"/> in the company's currency (divided by the rate).</summary>
+        public decimal ConvertToEigenwaehrung(decimal betrag, Waehrung fremdwaehrung) => fremdwaehrung == null || fremdwaehrung.Kurs == 0 ? betrag : betrag / fremdwaehrung.Kurs;
+        /// <summary>An amount in the company's currency in <paramref name="fremdwaehrung"/> (times the rate).</summary>
+        public decimal ConvertToFremdwaehrung(decimal betrag, Waehrung fremdwaehrung) => fremdwaehrung == null ? betrag : betrag * fremdwaehrung.Kurs;
+        public decimal ConvertToEigenwaehrung(decimal betrag, Waehrung fremdwaehrung, decimal kurs, int periode) => kurs == 0 ? betrag : betrag / kurs;
+        public decimal ConvertToFremdwaehrung(decimal betrag, Waehrung fremdwaehrung, decimal kurs, int periode) => betrag * kurs;
         public bool IsFremdwaehrung(string kennzeichen, int periode) => !string.IsNullOrEmpty(kennzeichen) && !string.Equals(kennzeichen, Eigen(), StringComparison.OrdinalIgnoreCase);
     }
 }

@@ -7,6 +7,16 @@ namespace Renlarex.OfficeLine.Data.Entities
         Basismengenart = 0,
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
-        Lagermengenart = 3
+        Lagermengenart = 3,
+        // names the EDIFACT tools (013) use
+        ArtikelmengeExtern = -1,
+        ArtikelmengeBasismengeneinheit = Basismengenart,
+        ArtikelmengeHandelsmengeneinheit = Handelsmengenart,
+        ArtikelmengeVkVerpackungsmengeneinheit = Verpackungsmengenart,
+        ArtikelmengeLagermengeneinheit = Lagermengenart,
+        Ohne = Basismengenart,
+        BasisME = Basismengenart,
+        Verkaufsmengeneinheit = Handelsmengenart,
+        Verpackung = Verpackungsmengenart
     }
 }

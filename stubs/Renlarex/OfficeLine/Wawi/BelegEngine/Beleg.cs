@@ -542,6 +542,22 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Referenzzeichen { get; set; } = string.Empty;
         public BelegSteuerCollection Steuern { get; set; } = new BelegSteuerCollection();
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
+        public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
+        // read by the EDIFACT tools (013)
+        public int A1AdressNummer { get; set; }
+        public int AenderungsNummer { get; set; }
+        public DateTime Aenderungsdatum { get; set; }
+        public int EKRechnungsAdressNummer { get; set; }
+        public string EKRechnungsersteller { get; set; } = string.Empty;
+        public string KopftextRtf { get; set; } = string.Empty;
+        public string FusstextRtf { get; set; } = string.Empty;
+        public short InventurJahr { get; set; }
+        public decimal Rabattbasis1 { get; set; }
+        public decimal Rabattbasis2 { get; set; }
+        public decimal Rabattbasis3 { get; set; }
+        public decimal Zwischensumme => Positionen.Sum(p => p.Gesamtpreis);
+        public decimal Nettobetrag => Zwischensumme;
+        public decimal Steuerbetrag => Bruttobetrag - Nettobetrag;
         public string VKAbladestelle { get; set; } = string.Empty;
         public decimal VKGewicht { get; set; }
         public decimal VKGewichtDifferenzbeleg { get; set; }

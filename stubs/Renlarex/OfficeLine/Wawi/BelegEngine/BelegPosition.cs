@@ -77,6 +77,40 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
         public LagerPositionCollection Lagerplatz { get; set; }
         public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
+        public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
+        // read by the EDIFACT tools (013)
+        public string Artikelgruppe { get; set; } = string.Empty;
+        public string Hauptartikelgruppe { get; set; } = string.Empty;
+        public short Artikeltyp { get; set; }
+        public string Dimensionstext { get; set; } = string.Empty;
+        public decimal Gesamteigenmasse { get; set; }
+        public decimal GesamtpreisIntern => Gesamtpreis;
+        public decimal GesamtpreisInternBrutto { get; set; }
+        public decimal HandelsmengeBerechnung { get; set; }
+        public string HandelsmengeDimensionen { get; set; } = string.Empty;
+        public string Kostentraeger { get; set; } = string.Empty;
+        public decimal Rabatt { get; set; }
+        public decimal RabattBetrag => Math.Round(Gesamtpreis * Rabatt / 100m, 2);
+        public int Reihenfolge { get; set; }
+        public int Steuerperiode { get; set; }
+        public decimal VKEinzelgewicht { get; set; }
+        public decimal VKGesamtgewicht => VKEinzelgewicht * Menge;
+        public string VKGrundpreisMengeneinheit { get; set; } = string.Empty;
+        public decimal VKMengeBasisGrundpreis { get; set; }
+        public decimal VKUmrechnungsfaktorGrundpreisME { get; set; }
+        public int VKZubehoerHandle { get; set; }
+        // frame contracts (RahmenvertragsHelper of 013)
+        public BelegPositionDataServiceTransfer DataServiceTransfer { get; } = new BelegPositionDataServiceTransfer();
+        public decimal MengeBasisLoad { get; set; }
+        public PosMerkmalTemp PosMerkmalTemp { get; set; }
+        public int RahmenvertragPositionsHandle { get; set; }
+        /// <summary>Assigns the frame contract: the position keeps its handle (0 is refused with a text).</summary>
+        public bool RahmenvertragValidateAndZuordnung(int rahmenvertragHandle, bool mitMeldung, ref string fehlertext)
+        {
+            if (rahmenvertragHandle <= 0) { fehlertext = "Kein Rahmenvertrag"; return false; }
+            RahmenvertragPositionsHandle = rahmenvertragHandle;
+            return true;
+        }
         public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 

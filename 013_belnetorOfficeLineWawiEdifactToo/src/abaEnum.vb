@@ -1,0 +1,49 @@
+' The licence ids of the EDIFACT tools (one per message type and direction; Zahlungsavis as in 123).
+Public Class abaEnum
+
+    Public Enum SECURITY_APPS
+        SECURITY_APP_UNKNOWN = 0
+        SECURITY_APP_Zahlungsavis = 91
+        SECURITY_APP_EDIFACT = 300
+        SECURITY_APP_Auftragsbestaetigung = 301
+        SECURITY_APP_Bestellung = 302
+        SECURITY_APP_INVRPT = 303
+        SECURITY_APP_Lieferavis = 304
+        SECURITY_APP_Lieferschein = 305
+        SECURITY_APP_Lieferschein_VK = 306
+        SECURITY_APP_LieferscheinImport = 307
+        SECURITY_APP_Order = 308
+        SECURITY_APP_PRICAT = 309
+        SECURITY_APP_Rechnung = 310
+        SECURITY_APP_SalesReport = 311
+        abaEDI_Grundlagen = 312
+        abaEDI_Ausgang = 313
+        abaEDI_Eingang = 314
+        abaEDI_AU = 315
+        abaEDI_AV = 316
+        abaEDI_BA = 317
+        abaEDI_BE040 = 318
+        abaEDI_BiBo = 319
+        abaEDI_IO = 320
+        abaEDI_Invoic_Ausgang = 321
+        abaEDI_Li = 322
+        abaEDI_OR = 323
+        abaEDI_PR = 324
+        abaEDI_Remadv = 325
+        abaEDI_SR = 326
+        abaEDI_WE = 327
+        abaEDI_Web = 328
+        abaEDI_ZA = 329
+        clsEDI_OutputAccount_AR = 330
+        clsEDI_OutputAccount_AU = 331
+        clsEDI_OutputAccount_LS = 332
+        clsEDI_OutputAccount_OR = 333
+        clsEDI_OutputAccount_PR = 334
+        clsEDI_OutputAccount_RG = 335
+        EDIAUAusgang = 336
+        EDIBSAusgang = 337
+        EDILSAusgang = 338
+        EDIRGAusgang = 339
+        EDIWEAusgang = 340
+    End Enum
+End Class
