@@ -364,11 +364,12 @@ namespace RenlarexHost
             return InvokeCore(invokeMandant, parts, true);
         }
 
-        private static bool IsHostParameter(Type t) => t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
+        private static bool IsHostParameter(Type t) => t.IsByRef ? IsHostParameter(t.GetElementType()) : t == typeof(Mandant) || t == typeof(IDbConnection) || t == typeof(IDbTransaction) || t == typeof(ApplicationStateInfo)
                                                        || t == typeof(Benutzer) || t == typeof(GenericDevice);
 
         private static object HostValue(Mandant man, Type t, ApplicationStateInfo errors)
         {
+            if (t.IsByRef) t = t.GetElementType(); // ByRef parameters (Visual Basic)
             if (t == typeof(Mandant)) return man;
             if (t == typeof(IDbConnection)) return man.MainDevice.ConnectionAdoNet.RealConnection;
             if (t == typeof(IDbTransaction)) return man.MainDevice.ConnectionAdoNet.RealTransaction;
@@ -380,6 +381,7 @@ namespace RenlarexHost
 
         private static object Convert(string s, Type t)
         {
+            if (t.IsByRef) t = t.GetElementType(); // ByRef parameters (Visual Basic)
             if (t == typeof(string)) return s;
             if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
             if (t == typeof(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg))

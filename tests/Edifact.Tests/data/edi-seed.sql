@@ -1,0 +1,14 @@
+-- EDIFACT jobs (013): a sales invoice with one position and the record layout AR100 (version 1) of the outgoing
+-- AR records: record type, document number, date, recipient, a constant and the first position's article.
+DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 4711;
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1) VALUES (1, 4711, 'VFR', 'Kunde Nord GmbH');
+DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID = 4711;
+INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUES (1, 4711, 1, 0);
+DELETE FROM EDI2ARSA WHERE sa = 'AR100';
+INSERT INTO EDI2ARSA (sa, Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle, khkfeldname, Konvertierung, Konstante, Typ) VALUES
+ ('AR100', 1, 1, 'Satzart', 1, 5, NULL, NULL, 999, 'AR100', 'AN'),
+ ('AR100', 1, 2, 'Belegnummer', 6, 10, 'KHKVKBelege', 'Belegnummer', 0, NULL, 'N'),
+ ('AR100', 1, 3, 'Belegdatum', 16, 8, 'KHKVKBelege', 'Belegdatum', 0, NULL, 'N'),
+ ('AR100', 1, 4, 'Waehrung', 24, 3, 'KHKVKBelege', 'WKz', 0, NULL, 'AN'),
+ ('AR100', 1, 5, 'Testkennzeichen', 27, 1, NULL, NULL, 990, NULL, 'N'),
+ ('AR100', 1, 6, 'Frei', 28, 12, NULL, NULL, 0, NULL, 'SPACE');
