@@ -30,7 +30,7 @@ Module Security
             Return False
         End If
         bLicValid = oLicense.bValidate(addIn, silentValidation, licErrors)
-        If man.ParameterBag.ObjectValues.Item(_sec_semaphore_Prefix & CStr(lSecurityApp)) Is Nothing Then
+        If Not man.ParameterBag.ExistParameter(_sec_semaphore_Prefix & CStr(lSecurityApp)) OrElse man.ParameterBag.ObjectValues.Item(_sec_semaphore_Prefix & CStr(lSecurityApp)) Is Nothing Then
             man.ParameterBag.ObjectValues.Item(_sec_semaphore_Prefix & CStr(lSecurityApp)) = addIn
         End If
         ConvertLicError2ApplicationStateInfo(licErrors, errors)

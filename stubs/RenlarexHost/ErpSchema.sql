@@ -2203,3 +2203,54 @@ GO
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO
+
+-- 013/116 EDIFACT tools: address and account fields of the partner lookups, the document fields of the record
+-- builders, the tax table (Umsatzsteuer) and the frame contracts (RahmenvertragsHelper)
+GO
+ALTER TABLE ELBELORAdressen ADD Telefon varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Telefax varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD EMail varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_ILN varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Referenz varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD EUUStID varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegnummer int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Belegdatum datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0Empfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD WKz varchar(255) NULL
+GO
+CREATE TABLE ELBELORSteuertabelle (
+    Mandant smallint NOT NULL,
+    Land varchar(255) NOT NULL,
+    Steuercode smallint NOT NULL,
+    Steuersatz decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Land, Steuercode)
+)
+GO
+CREATE TABLE ELBELORRahmenvertrag (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Kto varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Typ varchar(255) NULL,
+    Aktiv smallint NULL,
+    IstBeendet smallint NULL,
+    Vertragsbeginn datetime NULL,
+    Vertragsende datetime NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeBasisAbgerufen decimal(21,8) NULL,
+    USER_Bezugsberechtigung smallint NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO

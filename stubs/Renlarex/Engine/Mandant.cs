@@ -117,7 +117,7 @@ namespace Renlarex.OfficeLine.Engine
         public Session ParentSession { get; }
         public NamePasswordCredential Credential { get; }
         public Benutzer Benutzer { get; }
-        public ParameterBag ParameterBag { get; } = new ParameterBag();
+        public ParameterBag ParameterBag { get; set; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
         public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
         public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));

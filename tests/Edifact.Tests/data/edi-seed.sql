@@ -1,7 +1,8 @@
 -- EDIFACT jobs (013): a sales invoice with one position and the record layout AR100 (version 1) of the outgoing
 -- AR records: record type, document number, date, recipient, a constant and the first position's article.
 DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 4711;
-INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1) VALUES (1, 4711, 'VFR', 'Kunde Nord GmbH');
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1, Belegnummer, Belegdatum, A0Empfaenger, WKz)
+ VALUES (1, 4711, 'VFR', 'Kunde Nord GmbH', 300123, '2026-12-15', 'D10000', 'EUR');
 DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID = 4711;
 INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID) VALUES (1, 4711, 1, 0);
 DELETE FROM EDI2ARSA WHERE sa = 'AR100';
@@ -12,3 +13,9 @@ INSERT INTO EDI2ARSA (sa, Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle
  ('AR100', 1, 4, 'Waehrung', 24, 3, 'KHKVKBelege', 'WKz', 0, NULL, 'AN'),
  ('AR100', 1, 5, 'Testkennzeichen', 27, 1, NULL, NULL, 990, NULL, 'N'),
  ('AR100', 1, 6, 'Frei', 28, 12, NULL, NULL, 0, NULL, 'SPACE');
+-- partner: customer account D10000 with its address and GLN
+DELETE FROM ELBELORAdressen WHERE Mandant = 1 AND Adresse = 501;
+INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, Name2, LieferStrasse, LieferPLZ, LieferOrt, LieferLand, Telefon, USER_ILN)
+ VALUES (501, 1, 'Kunde Nord GmbH', 'Einkauf', 'Hafenweg 3', '20457', 'Hamburg', 'D', '040 123456', '4012345000009');
+DELETE FROM ELBELORKontokorrent WHERE Mandant = 1 AND Kto = 'D10000';
+INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, Aktiv) VALUES ('D10000', 'D', 1, 'KUNDE NORD', 501, -1);
