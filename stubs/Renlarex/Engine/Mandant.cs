@@ -122,6 +122,16 @@ namespace Renlarex.OfficeLine.Engine
         public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
         public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));
         public UmsatzsteuerManager UmsatzsteuerManager => new UmsatzsteuerManager(this);
+        /// <summary>The host's task engine: a new task of the class <paramref name="typeName"/> (found in the loaded assemblies;
+        /// the host's own tasks stand in this assembly, whatever <paramref name="assemblyName"/> names), given this company.</summary>
+        public Renlarex.OfficeLine.Shared.ITask CreateTask(string typeName, string assemblyName)
+        {
+            var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false)).FirstOrDefault(t => t != null)
+                       ?? throw new ArgumentException("Aufgabe " + typeName + " (" + assemblyName + ") nicht gefunden.");
+            var task = (TaskBase)Activator.CreateInstance(type);
+            task.Mandant = this;
+            return task;
+        }
         private PeriodenManager _periodenManager;
         private WaehrungsManager _waehrungsManager;
 
