@@ -147,7 +147,7 @@ Partial Public Class clsMain
             _Wert3Decimal = value
         End Set
     End Property
-    Dim _Wert1String As String = String.Empty
+    Public _Wert1String As String = String.Empty
     ''' <summary>
     ''' Starts as String.Empty, so a read before any set returns an empty string rather than
     ''' Nothing. The setter stores Nothing unchanged if it is passed.
@@ -160,7 +160,7 @@ Partial Public Class clsMain
             _Wert1String = value
         End Set
     End Property
-    Dim _Wert2String As String = String.Empty
+    Public _Wert2String As String = String.Empty
     Public Property Wert2String() As String
         Get
             Return _Wert2String
@@ -169,7 +169,7 @@ Partial Public Class clsMain
             _Wert2String = value
         End Set
     End Property
-    Dim _Wert3String As String = String.Empty
+    Public _Wert3String As String = String.Empty
     Public Property Wert3String() As String
         Get
             Return _Wert3String
@@ -178,7 +178,7 @@ Partial Public Class clsMain
             _Wert3String = value
         End Set
     End Property
-    Dim _Wert4String As String = String.Empty
+    Public _Wert4String As String = String.Empty
     Public Property Wert4String() As String
         Get
             Return _Wert4String
@@ -187,7 +187,7 @@ Partial Public Class clsMain
             _Wert4String = value
         End Set
     End Property
-    Dim _Wert5String As String = String.Empty
+    Public _Wert5String As String = String.Empty
     Public Property Wert5String() As String
         Get
             Return _Wert5String
@@ -196,7 +196,7 @@ Partial Public Class clsMain
             _Wert5String = value
         End Set
     End Property
-    Dim _Wert6String As String = String.Empty
+    Public _Wert6String As String = String.Empty
     Public Property Wert6String() As String
         Get
             Return _Wert6String
@@ -205,7 +205,7 @@ Partial Public Class clsMain
             _Wert6String = value
         End Set
     End Property
-    Dim _Wert7String As String = String.Empty
+    Public _Wert7String As String = String.Empty
     Public Property Wert7String() As String
         Get
             Return _Wert7String
@@ -214,7 +214,7 @@ Partial Public Class clsMain
             _Wert7String = value
         End Set
     End Property
-    Dim _Wert8String As String = String.Empty
+    Public _Wert8String As String = String.Empty
     Public Property Wert8String() As String
         Get
             Return _Wert8String
@@ -223,7 +223,7 @@ Partial Public Class clsMain
             _Wert8String = value
         End Set
     End Property
-    Dim _Wert9String As String = String.Empty
+    Public _Wert9String As String = String.Empty
     Public Property Wert9String() As String
         Get
             Return _Wert9String
@@ -232,7 +232,7 @@ Partial Public Class clsMain
             _Wert9String = value
         End Set
     End Property
-    Dim _Wert10String As String = String.Empty
+    Public _Wert10String As String = String.Empty
     Public Property Wert10String() As String
         Get
             Return _Wert10String
@@ -250,7 +250,7 @@ Partial Public Class clsMain
     ''' <remarks>
     ''' Setzen des Fehlerschlüssels in der Hauptroutine - dann passt die Meldung in der Protokolldatei 
     ''' </remarks>
-    Dim _BE_Fehlertext As String = String.Empty
+    Public _BE_Fehlertext As String = String.Empty
 
 
     ''' <summary>
@@ -354,7 +354,7 @@ Partial Public Class clsMain
     Dim _Feldname As String = String.Empty
 
 #Region "Felder für Fehlerprotokoll"
-    Dim _PRArtikelnummer As String = String.Empty
+    Public _PRArtikelnummer As String = String.Empty
     ''' <summary>
     ''' The article fields in this region start as String.Empty or 0. They keep their last value
     ''' until a setter or code in clsMain reassigns them.
@@ -368,7 +368,7 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PRMatchcode As String = String.Empty
+    Public _PRMatchcode As String = String.Empty
     Public Property PRMatchcode() As String
         Get
             Return _PRMatchcode
@@ -378,7 +378,7 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PRArtikelgruppe As String = String.Empty
+    Public _PRArtikelgruppe As String = String.Empty
     Public Property PRArtikelgruppe() As String
         Get
             Return _PRArtikelgruppe
@@ -388,7 +388,7 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PREANNummer As String = String.Empty
+    Public _PREANNummer As String = String.Empty
     Public Property PREANNummer() As String
         Get
             Return _PREANNummer
@@ -399,7 +399,7 @@ Partial Public Class clsMain
     End Property
 
 
-    Dim _PRAuspraegung1 As String = String.Empty
+    Public _PRAuspraegung1 As String = String.Empty
     Public Property PRAuspraegung1() As String
         Get
             Return _PRAuspraegung1
@@ -409,7 +409,7 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PRAuspraegung2 As String = String.Empty
+    Public _PRAuspraegung2 As String = String.Empty
     Public Property PRAuspraegung2() As String
         Get
             Return _PRAuspraegung2
@@ -419,7 +419,7 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PRBezeichnung1 As String = String.Empty
+    Public _PRBezeichnung1 As String = String.Empty
     Public Property PRBezeichnung1() As String
         Get
             Return _PRBezeichnung1
@@ -429,7 +429,7 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PRBezeichnung2 As String = String.Empty
+    Public _PRBezeichnung2 As String = String.Empty
     Public Property PRBezeichnung2() As String
         Get
             Return _PRBezeichnung2
@@ -440,7 +440,7 @@ Partial Public Class clsMain
     End Property
 
 
-    Dim _PRHArtikelnummer As String = String.Empty
+    Public _PRHArtikelnummer As String = String.Empty
     Public Property PRHArtikelnummer() As String
         Get
             Return _PRHArtikelnummer
@@ -474,22 +474,22 @@ Partial Public Class clsMain
         End Set
     End Property
 
-    Dim _PRVerkaufsmengeneinheit As String = String.Empty
+    Public _PRVerkaufsmengeneinheit As String = String.Empty
 
     ''' <summary>
     ''' Starts at -1, unlike the other numeric fields in this class, which start at 0.
     ''' </summary>
-    Dim _PRMengenart As Short = -1
+    Public _PRMengenart As Short = -1
 
-    Dim _PRArtikelgruppenBezeichnung As String = String.Empty
+    Public _PRArtikelgruppenBezeichnung As String = String.Empty
 
-    Dim _sPRWkzVK As String = String.Empty
-    Dim _sPRWkzENDV As String = String.Empty
+    Public _sPRWkzVK As String = String.Empty
+    Public _sPRWkzENDV As String = String.Empty
 
 #End Region
 
 
-    Dim _protokollName As String = String.Empty
+    Public _protokollName As String = String.Empty
 
 
 #End Region
@@ -508,11 +508,11 @@ Partial Public Class clsMain
     ''' Felder und Struktur
     ''' </summary>
     ''' <remarks>Werden in bis jetzt allen Klassen gleichzeitig benötigt</remarks>
-    Dim _globalVersandeinheit As String = String.Empty
+    Public _globalVersandeinheit As String = String.Empty
     Dim _mNameUserEDIEANEinzel As String = String.Empty
     Dim _wkzMIGROS As String = String.Empty
 
-    Dim _dateinameTestreport As String = String.Empty
+    Public _dateinameTestreport As String = String.Empty
     Dim _testreport As String = String.Empty
 
 

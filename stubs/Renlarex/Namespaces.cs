@@ -49,7 +49,6 @@ namespace Renlarex.Core.ServerEnvironment { internal static class NamespaceMarke
 namespace Renlarex.Core.Shared { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.SystemUtilities { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools { internal static class NamespaceMarker { } }
-namespace Renlarex.Core.Tools.COMInteropHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.Diagnostics { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.FileSystemHelper { internal static class NamespaceMarker { } }
 namespace Renlarex.Core.Tools.GeneralTools { internal static class NamespaceMarker { } }

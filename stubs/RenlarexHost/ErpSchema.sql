@@ -2219,6 +2219,8 @@ ALTER TABLE ELBELORAdressen ADD Referenz varchar(255) NULL
 GO
 ALTER TABLE ELBELORAdressen ADD Matchcode varchar(255) NULL
 GO
+ALTER TABLE ELBELORAdressen ADD Aktiv smallint NULL
+GO
 ALTER TABLE ELBELORKontokorrent ADD EUUStID varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD Belegnummer int NULL

@@ -753,10 +753,10 @@ Public Class clsMain
     End Property
     Public Property sarb() As String Implements obvetorIEdifactTools90._clsMain.sarb
         Get
-            sarb = realObject.sarb
+            sarb = realObject.SarbValue
         End Get
         Set(ByVal value As String)
-            realObject.sarb = value
+            realObject.SarbValue = value
         End Set
     End Property
     Public Property nTestkennzeichen As Short Implements obvetorIEdifactTools90._clsMain.nTestkennzeichen

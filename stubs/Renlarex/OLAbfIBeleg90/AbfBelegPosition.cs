@@ -1,0 +1,7 @@
+// Stand-in for the Office Line COM type library OLAbfIBeleg90: the document interface AbfBelegPosition that COM clients hand over.
+namespace OLAbfIBeleg90
+{
+    public interface AbfBelegPosition
+    {
+    }
+}
