@@ -19,3 +19,15 @@ INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, Name2, LieferStrasse, Lief
  VALUES (501, 1, 'Kunde Nord GmbH', 'Einkauf', 'Hafenweg 3', '20457', 'Hamburg', 'D', '040 123456', '4012345000009');
 DELETE FROM ELBELORKontokorrent WHERE Mandant = 1 AND Kto = 'D10000';
 INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, Aktiv) VALUES ('D10000', 'D', 1, 'KUNDE NORD', 501, -1);
+-- the same layout for the other outgoing types (each checked against its licence) and PR
+DELETE FROM EDI2RGSA WHERE sa = 'RG100';
+INSERT INTO EDI2RGSA SELECT 'RG100', Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle, khkfeldname, Konvertierung, REPLACE(Konstante, 'AR', 'RG'), Uebersetzung, Typ FROM EDI2ARSA WHERE sa = 'AR100';
+DELETE FROM EDI2PRSA WHERE sa = 'PR100';
+INSERT INTO EDI2PRSA SELECT 'PR100', Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle, khkfeldname, Konvertierung, REPLACE(Konstante, 'AR', 'PR'), Uebersetzung, Typ FROM EDI2ARSA WHERE sa = 'AR100';
+-- incoming payment advice (ZA200): document number, amount, date into the value fields
+DELETE FROM EDI2ZASA WHERE sa = 'ZA200';
+INSERT INTO EDI2ZASA (sa, Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle, khkfeldname, Typ) VALUES
+ ('ZA200', 1, 1, 'DOKNR', 6, 10, 'abaWert', 'Wert1String', 'AN'),
+ ('ZA200', 1, 2, 'BETRAG', 16, 12, 'abaWert', 'Wert1Decimal', 'N'),
+ ('ZA200', 1, 3, 'DATUM', 28, 8, 'abaWert', 'Wert2String', 'N');
+UPDATE ELBELORAdressen SET Aktiv = -1 WHERE Mandant = 1 AND Adresse = 501;
