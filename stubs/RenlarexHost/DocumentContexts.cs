@@ -53,6 +53,9 @@ namespace RenlarexHost
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
+                case L.belCustomizingTransform:
+                    // the transformed document (BelID) and its source document (QuellBelID)
+                    return new GarritixContextBelegTransform(man, beleg, args.TryGetValue("QuellBelID", out var q) ? int.Parse(q, CultureInfo.InvariantCulture) : 0);
                 case L.VKBelegProxyServiceCall:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc) ? sc : string.Empty);
                 case L.VKBelegPositionProxyBelegPositionToContainerPosition:
@@ -79,7 +82,8 @@ namespace RenlarexHost
 
         public static string Describe(Beleg b)
         {
-            var lines = new List<string> { (b.Erfassungsart == Erfassungsart.Einkauf ? "EK" : "VK") + " document BelID " + b.Handle + " " + b.Kennzeichen + " " + b.Belegnummer + " account " + b.A0Konto + " process " + b.VorgangsHandle + " ref " + b.HandleReferenzbeleg };
+            var lines = new List<string> { (b.Erfassungsart == Erfassungsart.Einkauf ? "EK" : "VK") + " document BelID " + b.Handle + " " + b.Kennzeichen + " " + b.Belegnummer + " account " + b.A0Konto + " process " + b.VorgangsHandle + " ref " + b.HandleReferenzbeleg
+                                                + string.Concat(b.UserProperties.Select(u => " {" + u.Name + "=" + u.Value + "}")) };
             foreach (var p in b.Positionen)
                 lines.Add("  pos " + p.Positionsnummer + " " + p.Positionstyp + " " + p.Artikelnummer + " Menge " + p.Menge.ToString(CultureInfo.InvariantCulture) + " " + p.Mengeneinheit
                           + " MengeBasis " + p.MengeBasis.ToString(CultureInfo.InvariantCulture) + " VorPos " + p.VorgangspositionsHandle

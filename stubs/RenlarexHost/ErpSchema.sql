@@ -1300,6 +1300,10 @@ ALTER TABLE ELBELORVKBelege ADD FibuHandle int NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD WKz varchar(255) NULL
 GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnet smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnetWirkung smallint NULL
+GO
 ALTER TABLE ELBELORVKBelege ADD SaveStatus smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD RabattAbsolut1 smallint NULL
@@ -2230,6 +2234,10 @@ GO
 ALTER TABLE ELBELORVKBelege ADD A0Empfaenger varchar(255) NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD WKz varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnet smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD GGBerechnetWirkung smallint NULL
 GO
 CREATE TABLE ELBELORSteuertabelle (
     Mandant smallint NOT NULL,

@@ -31,3 +31,9 @@ INSERT INTO EDI2ZASA (sa, Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle
  ('ZA200', 1, 2, 'BETRAG', 16, 12, 'abaWert', 'Wert1Decimal', 'N'),
  ('ZA200', 1, 3, 'DATUM', 28, 8, 'abaWert', 'Wert2String', 'N');
 UPDATE ELBELORAdressen SET Aktiv = -1 WHERE Mandant = 1 AND Adresse = 501;
+-- EDI-20: the invoice 4711 (VFR, counts positively as invoiced) transformed into the credit note 4712 (VGU, negatively)
+DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen IN ('VFR', 'VGU');
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, GGBerechnet, GGBerechnetWirkung) VALUES ('VFR', -1, 1), ('VGU', -1, -1);
+DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 4712;
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1, Belegnummer, Belegdatum, A0Empfaenger, WKz)
+ VALUES (1, 4712, 'VGU', 'Kunde Nord GmbH', 500011, '2026-12-17', 'D10000', 'EUR');
