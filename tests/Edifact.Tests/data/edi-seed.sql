@@ -37,3 +37,6 @@ INSERT INTO ELBELORVKBelegarten (Kennzeichen, GGBerechnet, GGBerechnetWirkung) V
 DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 4712;
 INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1, Belegnummer, Belegdatum, A0Empfaenger, WKz)
  VALUES (1, 4712, 'VGU', 'Kunde Nord GmbH', 500011, '2026-12-17', 'D10000', 'EUR');
+-- EDI-16: the customer D10000 as invoice partner (RG)
+DELETE FROM EDI2Partner WHERE Mandant = 1 AND Partner = 'D10000';
+INSERT INTO EDI2Partner (Mandant, Partner, Protokollart, ILN, KundenNr1, KundenNr2, Anschrift) VALUES (1, 'D10000', 'RG', '4012345000009', 'LIEF-77', 'K-9', 'Kunde Nord GmbH, Hamburg');
