@@ -184,8 +184,6 @@ namespace Renlarex.OfficeLine.Pps.Ressourcenliste { internal static class Namesp
 namespace Renlarex.OfficeLine.Pps.Rueckmeldung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.Basic { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.GesamtRueckmeldung { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungArbeitsplatz { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungFertigungsauftrag { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungKapplan { internal static class NamespaceMarker { } }
@@ -374,3 +372,4 @@ namespace Renlarex.Shared.ServiceModel { internal static class NamespaceMarker {
 namespace Renlarex.Shared.ServiceModel.CoreBase { internal static class NamespaceMarker { } }
 namespace Renlarex.Shared.Services { internal static class NamespaceMarker { } }
 namespace Renlarex.Shared.Utilities { internal static class NamespaceMarker { } }
+namespace Renlarex.OfficeLine.Data.Entities.File { internal static class NamespaceMarker { } }

@@ -1,7 +1,7 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
 //                list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
-//                | invoke <Namespace.Type.Method> [.Property=value]... [arg]... | sql <statement>
+//                | invoke <Namespace.Type.Method> [.Property=value]... [arg]... [--then …] | sql <statement>
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -198,13 +198,28 @@ namespace RenlarexHost
             return 0;
         }
 
-        /// <summary>Calls a public static method (or an instance method on a new object of the type): Mandant, IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the
-        /// open company's; the others take the command-line arguments in order ({Member=value;...}: an object's properties or fields).</summary>
-        private static int Invoke(Mandant man, List<string> args)
+        /// <summary>Results of the invokes of this run: $1, $2, … in later arguments.</summary>
+        private static readonly List<object> Results = new List<object>();
+
+        /// <summary>Calls a public static method (else an instance method on a new object of the type, see InvokeInstance): Mandant,
+        /// IDbConnection, IDbTransaction and ApplicationStateInfo parameters get the open company's; the others take the
+        /// command-line arguments in order ({Member=value;...}: an object's properties or fields). Several invokes run in one company when
+        /// separated by "--then"; an argument $n is the result of the n-th, [$1,$2] a list of results. The target may also be
+        /// Namespace.Type.new (a constructor, host parameters filled the same way), $n.Member (an instance method or property
+        /// of a result), $n.Member=value (set a property or field) or Namespace.Type(arg,…) .Method [arg]… (InvokeObject). ByRef
+        /// parameters are shown after the call.</summary>
+        private static int Invoke(Mandant man, List<string> allArgs)
         {
             invokeMandant = man;
-            if (args[0].EndsWith(")") && args[0].Contains("(")) return InvokeObject(man, args);
-            return (int)InvokeCore(man, args, false);
+            int rc = 0;
+            var part = new List<string>();
+            foreach (var a in allArgs.Concat(new[] { "--then" }))
+            {
+                if (a != "--then") { part.Add(a); continue; }
+                if (part.Count > 0) rc = part[0].EndsWith(")") && part[0].Contains("(") ? InvokeObject(man, part) : (int)InvokeCore(man, part, false);
+                part = new List<string>();
+            }
+            return rc;
         }
 
         /// <summary>invoke Namespace.Type(arg,…) .Method [arg]… .Method [arg]…: makes one object (host parameters of the
@@ -262,20 +277,59 @@ namespace RenlarexHost
 
         private static object InvokeCore(Mandant man, List<string> args, bool nested)
         {
-            int dot = args[0].LastIndexOf('.');
-            var typeName = args[0].Substring(0, dot);
-            var type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
-                       ?? throw new ArgumentException("no type " + typeName);
+            var target = args[0];
             var values = args.Skip(1).ToList();
             var errors = new ApplicationStateInfo();
-            var prop = type.GetProperty(args[0].Substring(dot + 1), BindingFlags.Public | BindingFlags.Static);
-            if (prop != null && values.Count == 0)
+            object instance = null;
+            Type type;
+            string member;
+            if (target.StartsWith("$", StringComparison.Ordinal))
             {
-                if (nested) return prop.GetValue(null);
-                Console.WriteLine(args[0] + " = " + Show(prop.GetValue(null)));
-                return 0;
+                int d = target.IndexOf('.');
+                instance = Result(target.Substring(0, d));
+                type = instance.GetType();
+                member = target.Substring(d + 1);
+                int eq = member.IndexOf('=');
+                if (eq > 0)
+                {
+                    var name = member.Substring(0, eq);
+                    var pi = type.GetProperty(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    var fi = pi == null ? type.GetField(name, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase) : null;
+                    if (pi == null && fi == null) throw new ArgumentException(type.Name + " has no property " + name);
+                    var v = Convert(member.Substring(eq + 1), pi?.PropertyType ?? fi.FieldType);
+                    if (pi != null) pi.SetValue(instance, v); else fi.SetValue(instance, v);
+                    Console.WriteLine(target);
+                    return 0;
+                }
             }
-            foreach (var m in type.GetMethods(BindingFlags.Public | BindingFlags.Static | BindingFlags.Instance).Where(m => m.Name == args[0].Substring(dot + 1)).OrderBy(m => m.IsStatic ? 0 : 1))
+            else
+            {
+                int dot = target.LastIndexOf('.');
+                var typeName = target.Substring(0, dot);
+                type = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(typeName, false, true)).FirstOrDefault(t => t != null)
+                       ?? throw new ArgumentException("no type " + typeName);
+                member = target.Substring(dot + 1);
+            }
+            if (values.Count == 0)
+            {
+                var flags = BindingFlags.Public | BindingFlags.IgnoreCase | (instance == null ? BindingFlags.Static : BindingFlags.Instance);
+                var prop = type.GetProperty(member, flags);
+                var field = prop == null ? type.GetField(member, flags) : null;
+                if (prop != null && prop.GetIndexParameters().Length == 0 || field != null)
+                {
+                    var v = prop != null ? prop.GetValue(instance) : field.GetValue(instance);
+                    if (nested) return v;
+                    Results.Add(v);
+                    Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(v));
+                    return 0;
+                }
+            }
+            var candidates = member == "new" && instance == null
+                ? type.GetConstructors().Cast<MethodBase>()
+                : type.GetMethods(instance == null ? BindingFlags.Public | BindingFlags.Static : BindingFlags.Public | BindingFlags.Instance)
+                      .Where(m => string.Equals(m.Name, member, StringComparison.OrdinalIgnoreCase)).Cast<MethodBase>();
+            // fewer parameters first; of as many, the one whose typed parameters take the arguments
+            foreach (var m in candidates.OrderBy(m => m.GetParameters().Length).ThenByDescending(m => Fits(m, values)))
             {
                 var ps = m.GetParameters();
                 bool hasParams = ps.Length > 0 && ps.Last().IsDefined(typeof(ParamArrayAttribute), false);
@@ -288,20 +342,24 @@ namespace RenlarexHost
                 {
                     call = ps.Select(p => IsHostParameter(p.ParameterType) ? HostValue(man, p.ParameterType, errors)
                                           : p.IsDefined(typeof(ParamArrayAttribute), false) ? values.Skip(next).ToArray()
-                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : p.DefaultValue).ToArray();
+                                          : next < values.Count ? Convert(values[next++], p.ParameterType) : (p.IsOptional ? p.DefaultValue : null)).ToArray();
                 }
                 catch (Exception e) when (e is FormatException || e is ArgumentException || e is InvalidCastException || e is OverflowException)
                 {
                     continue; // the arguments do not fit this overload: try the next one
                 }
-                // an instance method runs on a new object made with the type's parameterless constructor
-                var result = m.Invoke(m.IsStatic ? null : Activator.CreateInstance(type), call);
+                var result = m is ConstructorInfo c ? c.Invoke(call) : m.Invoke(m.IsStatic ? null : instance, call);
                 if (nested) return result;
-                Console.WriteLine(args[0] + " = " + Show(result));
+                Results.Add(result);
+                Console.WriteLine("$" + Results.Count + " " + target + " = " + Show(result));
+                for (int i = 0; i < ps.Length; i++)
+                    if (ps[i].ParameterType.IsByRef && !IsHostParameter(ps[i].ParameterType.GetElementType())) Console.WriteLine("  " + ps[i].Name + " = " + Show(call[i]));
                 if (errors.Count > 0) Console.WriteLine("Errors:\n" + errors.GetDescriptionSummary());
                 return 0;
             }
-            return InvokeInstance(man, type, args[0].Substring(dot + 1), values);
+            // not a static method: an instance method on a new object of the type
+            if (instance == null && member != "new" && !nested) return InvokeInstance(man, type, member, values);
+            throw new ArgumentException("no method " + target + " taking " + values.Count + " argument(s)");
         }
 
         /// <summary>Calls a public instance method on a new object of the type, as the host's screens use the engine objects:
@@ -352,6 +410,27 @@ namespace RenlarexHost
                 Console.WriteLine("Errors:\n" + string.Join("\n", list.Select(i => i.Number + " " + i.Severity + ": " + i.Description)));
         }
 
+
+        private static object Result(string reference) => Results[int.Parse(reference.Substring(1), CultureInfo.InvariantCulture) - 1];
+
+        private static int Fits(MethodBase m, List<string> values)
+        {
+            var own = m.GetParameters().Where(p => !IsHostParameter(p.ParameterType)).ToList();
+            int score = 0;
+            for (int i = 0; i < Math.Min(own.Count, values.Count); i++)
+            {
+                if (own[i].ParameterType == typeof(string)) continue;
+                try
+                {
+                    var v = Convert(values[i], own[i].ParameterType);
+                    var pt = own[i].ParameterType.IsByRef ? own[i].ParameterType.GetElementType() : own[i].ParameterType;
+                    score += v == null || pt.IsInstanceOfType(v) || !values[i].StartsWith("$", StringComparison.Ordinal) ? 1 : -100;
+                }
+                catch (Exception) { score--; }
+            }
+            return score;
+        }
+
         private static Mandant invokeMandant;
 
         // An argument "=Namespace.Type.Method(a,b)" is the result of that static call (host parameters filled as above).
@@ -381,7 +460,15 @@ namespace RenlarexHost
 
         private static object Convert(string s, Type t)
         {
-            if (t.IsByRef) t = t.GetElementType(); // ByRef parameters (Visual Basic)
+            if (t.IsByRef) t = t.GetElementType();
+            if (s.StartsWith("$", StringComparison.Ordinal) && s.Length > 1 && char.IsDigit(s[1])) return Result(s);
+            if (s.StartsWith("[", StringComparison.Ordinal) && s.EndsWith("]", StringComparison.Ordinal) && t != typeof(string))
+            {
+                // a list of results: [$1,$2]
+                var results = (IList)Activator.CreateInstance(t);
+                foreach (var r in s.Substring(1, s.Length - 2).Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries)) results.Add(Result(r.Trim()));
+                return results;
+            }
             if (t == typeof(string)) return s;
             if (s.StartsWith("=") && s.EndsWith(")")) return InvokeNested(s.Substring(1));
             if (t == typeof(Renlarex.OfficeLine.Wawi.BelegEngine.Beleg))

@@ -1,11 +1,12 @@
 using belnetor.Sage100.Wawi.Belegsteuerung.Entities;
 using belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.DataContainers;
-using belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.HandelsucklistenHaupt;
-using belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.HandelsucklistenPosition;
 using belnetor.Shared.Data;
 using Newtonsoft.Json;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data.Entities.Main;
+using Renlarex.OfficeLine.Data.Entities;
+using Renlarex.Core.Data;
+using ArtikelItem = Renlarex.OfficeLine.Data.Entities.Main.ArtikelItem;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.Tools;

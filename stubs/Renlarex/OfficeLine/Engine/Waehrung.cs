@@ -18,5 +18,6 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>A currency with a fixed euro rate (not floating) converts through the euro.</summary>
         public bool IsEURCompatible(int periode) => !Floating;
         public decimal RoundCash(decimal value) => Round(value);
+        public decimal GetRate(short mandant, int periode, WaehrungskursTyp typ) => Kurs;
     }
 }

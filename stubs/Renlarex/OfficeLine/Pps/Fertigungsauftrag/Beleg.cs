@@ -30,12 +30,73 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
         public List<Beleg> Belege { get; } = new List<Beleg>();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
+        public string Variante { get; set; } = string.Empty;
+        public string Bezeichnung1 { get; set; } = string.Empty;
+        public string Bezeichnung2 { get; set; } = string.Empty;
+        public string Matchcode { get; set; } = string.Empty;
+        public string DimensionsText { get; set; } = string.Empty;
+        public string Zeichnungsnummer { get; set; } = string.Empty;
+        public string Memo { get; set; } = string.Empty;
+        public DateTime SollStarttermin { get; set; }
+        public DateTime SollEndtermin { get; set; }
+        public short TerminierungsArt { get; set; }
+        public bool LossgroessenBeachten { get; set; }
+        public string GeaendertVon { get; set; } = string.Empty;
+        public DateTime GeaendertAm { get; set; }
 
         public void Initialize()
         {
             Positionen.Clear();
             Belege.Clear();
             Errors.Clear();
+        }
+
+        public bool Load(int belegHandle) => Load(belegHandle, false);
+
+        /// <summary>
+        /// Writes the order head set on this object as a new production order (ELBELORPpsFaBelege) under a new BelID
+        /// (its own structure); false with Errors when the article is unknown. Sub-assembly orders
+        /// (<paramref name="mitUnterbaugruppen"/>) come from the positions of the bill of resources, which the stand-in
+        /// does not keep: none are made.
+        /// </summary>
+        public bool Create(bool mitUnterbaugruppen, bool mitTransaktion)
+        {
+            Errors.Clear();
+            if (!_mandant.MainDevice.Lookup.RowExists("Artikelnummer", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer)))
+            {
+                Errors.AppendError(5100, "Artikel " + Artikelnummer + " ist nicht vorhanden.");
+                return false;
+            }
+            BelegHandle = _mandant.MainDevice.GetTan("ELBELORPpsFaBelege", _mandant.Id);
+            StrukturHandle = BelegHandle;
+            if (PlatzHandle == 0) PlatzHandle = _mandant.MainDevice.Lookup.GetInt32("PlatzID", "ELBELORArtikel", "Mandant = " + _mandant.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(Artikelnummer));
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand(
+                "INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Variante, AuspraegungID, PlatzID, Bezeichnung1, Bezeichnung2, Matchcode, Memo, Zeichnungsnummer, DimText, "
+                + "Terminierung, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, Aktiv, AngelegtVon, AngelegtAm) "
+                + "VALUES (@id, @man, @id, @jahr, @id, @artikel, @variante, @auspraegung, @platz, @bez1, @bez2, @matchcode, @memo, @zeichnung, @dim, @term, @soll, @fertigung, 0, @start, @ende, -1, @von, @am)");
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("jahr", typeof(short), (short)SollStarttermin.Year);
+            cmd.AppendInParameter("artikel", typeof(string), Artikelnummer);
+            cmd.AppendInParameter("variante", typeof(string), Variante);
+            cmd.AppendInParameter("auspraegung", typeof(int), AuspraegungsHandle);
+            cmd.AppendInParameter("platz", typeof(int), PlatzHandle);
+            cmd.AppendInParameter("bez1", typeof(string), Bezeichnung1);
+            cmd.AppendInParameter("bez2", typeof(string), Bezeichnung2);
+            cmd.AppendInParameter("matchcode", typeof(string), Matchcode);
+            cmd.AppendInParameter("memo", typeof(string), Memo);
+            cmd.AppendInParameter("zeichnung", typeof(string), Zeichnungsnummer);
+            cmd.AppendInParameter("dim", typeof(string), DimensionsText);
+            cmd.AppendInParameter("term", typeof(short), TerminierungsArt);
+            cmd.AppendInParameter("soll", typeof(decimal), Sollmenge);
+            cmd.AppendInParameter("fertigung", typeof(decimal), Fertigungsmenge);
+            cmd.AppendInParameter("start", typeof(DateTime), SollStarttermin);
+            cmd.AppendInParameter("ende", typeof(DateTime), SollEndtermin);
+            cmd.AppendInParameter("von", typeof(string), _mandant.Benutzer.Name);
+            cmd.AppendInParameter("am", typeof(DateTime), DateTime.Now);
+            cmd.ExecuteNonQuery();
+            IstAktiv = true;
+            return true;
         }
 
         /// <summary>Reads the order and its positions; false (and an error) when it does not exist.</summary>

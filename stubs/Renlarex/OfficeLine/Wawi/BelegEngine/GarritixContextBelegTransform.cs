@@ -1,16 +1,21 @@
-// Stand-in for the Renlarex host: the GARRITIX context of list belCustomizingTransform, which the document engine hands
-// to handlers when a document is transformed (Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegTransform):
-// the target document (Beleg) and the handle of its source document.
+// Stand-in for the Renlarex host: the GARRITIX context the document engine hands to handlers (Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegTransform).
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.Core.Data;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
-    public class GarritixContextBelegTransform : GarritixContextBeleg
+    public class GarritixContextBelegTransform : GarritixContextEngine
     {
-        public GarritixContextBelegTransform(Mandant mandant, Beleg beleg, int quellbelegHandle)
-            : base(mandant, GarritixDefinitionManager.GarritixListId.belCustomizingTransform, beleg) { QuellbelegHandle = quellbelegHandle; }
+        public GarritixContextBelegTransform(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg, int quellbelegHandle) : base(mandant, listId)
+        {
+            Beleg = beleg;
+            QuellbelegHandle = quellbelegHandle;
+        }
 
-        public int QuellbelegHandle { get; set; }
+        /// <summary>The new document being made from the source document.</summary>
+        public Beleg Beleg { get; }
+        public int QuellbelegHandle { get; }
     }
 }

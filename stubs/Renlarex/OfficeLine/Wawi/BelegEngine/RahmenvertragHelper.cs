@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host: frame-contract helpers of the document engine (Renlarex.OfficeLine.Wawi.BelegEngine.RahmenvertragHelper):
-// the contract type of an entry kind and the open base quantity of a contract (ELBELORRahmenvertrag: MengeBasis less
+// the contract type of an entry kind and the open base quantity of a contract (ELBELORRahmenvertrag: Rahmenmenge less
 // MengeBasisAbgerufen, plus the quantity the position already held when it was loaded).
 using System;
 using Renlarex.OfficeLine.Engine;
@@ -18,7 +18,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             mehrereRahmenvertraegeVorhanden = false;
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {
-                cmd.CommandText = "SELECT MengeBasis - MengeBasisAbgerufen FROM ELBELORRahmenvertrag WHERE Mandant = @man AND ID = @id";
+                cmd.CommandText = "SELECT Rahmenmenge - ISNULL(MengeBasisAbgerufen, 0) FROM ELBELORRahmenvertrag WHERE Mandant = @man AND ID = @id";
                 var p = cmd.CreateParameter(); p.ParameterName = "@man"; p.Value = man.Id; cmd.Parameters.Add(p);
                 p = cmd.CreateParameter(); p.ParameterName = "@id"; p.Value = rahmenvertragHandle; cmd.Parameters.Add(p);
                 var v = cmd.ExecuteScalar();

@@ -1,5 +1,7 @@
-// Stand-in for the Renlarex host: the indexed property UserProperty(name) of Beleg and BelegPosition as Visual Basic
-// reads and writes it (pos.UserProperty("USER_x") = value); reads and writes the object's UserProperties collection.
+// Stand-in for the host's indexed properties Beleg.UserProperty(name) / BelegPosition.UserDefinedProperty(name), which
+// VB reads and sets by name (C# callers use the get_/set_ methods): the value of the user field of that name in the
+// object's UserProperties; setting an unknown name adds the field.
+using System;
 using Renlarex.OfficeLine.Engine;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
@@ -7,7 +9,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class UserPropertyAccessor
     {
         private readonly UserDefinedFieldCollection _fields;
-        public UserPropertyAccessor(UserDefinedFieldCollection fields) { _fields = fields; }
+        internal UserPropertyAccessor(UserDefinedFieldCollection fields) { _fields = fields; }
 
         public object this[string name]
         {

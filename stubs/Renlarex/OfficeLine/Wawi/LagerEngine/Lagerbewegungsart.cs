@@ -10,6 +10,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         private readonly Mandant _man;
         private string _bewegungsart;
 
+        /// <summary>A movement type given by its code only (no lookup).</summary>
+        public Lagerbewegungsart() { }
+
         public Lagerbewegungsart(Mandant man, DateTime applikationsDatum)
         {
             _man = man;
@@ -22,6 +25,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             set
             {
                 _bewegungsart = value;
+                if (_man == null) return;
                 var where = "Mandant = " + _man.Id + " AND Bewegungsart = '" + (value ?? string.Empty).Replace("'", "''") + "'";
                 Wirkung = _man.MainDevice.Lookup.GetInt16("Bestandswirkung", "ELBELORLagerbewegungsarten", where);
                 Bezeichnung = _man.MainDevice.Lookup.GetString("Bezeichnung", "ELBELORLagerbewegungsarten", where);

@@ -9,5 +9,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         EK = Einkauf,
         Bestellung = Einkauf,
         eaLieferscheinVK = Verkauf,
+        KHKVK = Verkauf,
+        KHKEK = Einkauf,
+        // Framework-contract confirmations (036) are documents of the sales/purchase tables.
+        RahmenauftragsbestaetigungVK = Verkauf,
+        RahmenauftragsbestaetigungEK = Einkauf,
     }
 }
