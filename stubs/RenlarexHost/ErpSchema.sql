@@ -1300,10 +1300,6 @@ ALTER TABLE ELBELORVKBelege ADD FibuHandle int NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD WKz varchar(255) NULL
 GO
-ALTER TABLE ELBELORVKBelegarten ADD GGBerechnet smallint NULL
-GO
-ALTER TABLE ELBELORVKBelegarten ADD GGBerechnetWirkung smallint NULL
-GO
 ALTER TABLE ELBELORVKBelege ADD SaveStatus smallint NULL
 GO
 ALTER TABLE ELBELORVKBelege ADD RabattAbsolut1 smallint NULL
@@ -2487,9 +2483,8 @@ CREATE TABLE ELBELORArtikelplanungPositionen (
     PRIMARY KEY (Mandant, PlanPosID)
 )
 GO
-ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
-GO
 ALTER TABLE USysSecurityUser ADD Description varchar(255) NULL
+GO
 -- 048/049 (Belegsteuerung): accessory links of an article (purchase accessory lines) and their quantity/price tiers
 CREATE TABLE ELBELORArtikelZubehoer (
     ZubehoerID int NOT NULL,
@@ -2516,6 +2511,63 @@ CREATE TABLE ELBELORArtikelZubehoerStaffel (
     Staffelart smallint NOT NULL DEFAULT 0,
     UrsprungMengePreis decimal(18,6) NOT NULL,
     ZubehoerMenge decimal(18,6) NULL
+)
+GO
+-- 064/065 belnetor.Sage100.Wawi.Extension: picking zone of a warehouse and of a storage place, Wawi lock of a period
+GO
+ALTER TABLE ELBELORLagerorte ADD USER_Kommissionierzone varchar(255) NULL
+GO
+ALTER TABLE ELBELORLagerplaetze ADD USER_Kommissionierzone varchar(255) NULL
+GO
+ALTER TABLE ELBELORMandantenPerioden ADD USER_IstGesperrtWawi smallint NULL
+GO
+-- 187/073 belnetor.Sage100.Wawi.Kundenhierarchie: sales statistics per position, hierarchy on documents, units of positions
+GO
+CREATE TABLE ELBELORStatVK (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    BelPosId int NULL,
+    Kunde varchar(255) NULL,
+    Kundengruppe varchar(255) NULL,
+    Artikel varchar(255) NULL,
+    Menge decimal(21,8) NULL,
+    Umsatz decimal(21,8) NULL
+)
+GO
+ALTER TABLE ELBELORArtikelgruppen ADD TempSelectKey varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Kunde varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Kontor varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Zentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_intZentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKUmrechnung decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKEinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKNKS smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasiseinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasisNKS smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0AdressNr int NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Kunde varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Kontor varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Zentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_intZentrale varchar(255) NULL
+GO
+-- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
+ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL
+GO
+
 -- 013/116 EDIFACT tools: address and account fields of the partner lookups, the document fields of the record
 -- builders, the tax table (Umsatzsteuer) and the frame contracts (RahmenvertragsHelper)
 GO
