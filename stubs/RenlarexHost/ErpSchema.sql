@@ -2567,3 +2567,35 @@ GO
 -- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
 ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL
 GO
+
+-- 013/116 EDIFACT tools: address and account fields of the partner lookups, the document fields of the record
+-- builders, the tax table (Umsatzsteuer) and the frame contracts (RahmenvertragsHelper)
+GO
+ALTER TABLE ELBELORAdressen ADD Telefon varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Telefax varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD EMail varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_ILN varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Referenz varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Aktiv smallint NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD EUUStID varchar(255) NULL
+GO
+CREATE TABLE ELBELORSteuertabelle (
+    Mandant smallint NOT NULL,
+    Land varchar(255) NOT NULL,
+    Steuercode smallint NOT NULL,
+    Steuersatz decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Land, Steuercode)
+)
+GO
+ALTER TABLE ELBELORRahmenvertrag ADD MengeBasisAbgerufen decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORRahmenvertrag ADD USER_Bezugsberechtigung smallint NULL
+GO

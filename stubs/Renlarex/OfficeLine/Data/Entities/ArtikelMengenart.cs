@@ -8,6 +8,16 @@ namespace Renlarex.OfficeLine.Data.Entities
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
         Lagermengenart = 3,
+        // names the EDIFACT tools (013) use
+        ArtikelmengeExtern = -1,
+        ArtikelmengeBasismengeneinheit = Basismengenart,
+        ArtikelmengeHandelsmengeneinheit = Handelsmengenart,
+        ArtikelmengeVkVerpackungsmengeneinheit = Verpackungsmengenart,
+        ArtikelmengeLagermengeneinheit = Lagermengenart,
+        Ohne = Basismengenart,
+        BasisME = Basismengenart,
+        Verkaufsmengeneinheit = Handelsmengenart,
+        Verpackung = Verpackungsmengenart,
         // names used by the price entry (057) and trade kits (048); Alle: a price valid for every kind
         Basismenge = Basismengenart,
         Handelsmenge = Handelsmengenart,

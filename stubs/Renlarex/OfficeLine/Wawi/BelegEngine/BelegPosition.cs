@@ -20,6 +20,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     {
         public bool VKZubehoerLoeschen { get; set; }
         public bool TextposLoeschen { get; set; }
+        // frame-contract results (RahmenvertragsHelper of 013)
+        public bool RahmenvertragMoeglich { get; set; }
+        public string RahmenvertragFehler { get; set; } = string.Empty;
+        public bool ZeigeRAVAuswahl { get; set; }
     }
 
     public class BelegPosition
@@ -119,6 +123,35 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void RefreshMenge() => RefreshMenge(true);
         public LagerPositionCollection Lagerplatz { get; set; }
         public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
+        public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
+        // read by the EDIFACT tools (013)
+        public string Artikelgruppe { get; set; } = string.Empty;
+        public string Hauptartikelgruppe { get; set; } = string.Empty;
+        public short Artikeltyp { get; set; }
+        public string Dimensionstext { get; set; } = string.Empty;
+        public decimal Gesamteigenmasse { get; set; }
+        public decimal GesamtpreisIntern => Gesamtpreis;
+        public decimal GesamtpreisInternBrutto { get; set; }
+        public decimal HandelsmengeBerechnung { get; set; }
+        public string HandelsmengeDimensionen { get; set; } = string.Empty;
+        public decimal RabattBetrag => Math.Round(Gesamtpreis * Rabatt / 100m, 2);
+        public int Steuerperiode { get; set; }
+        public decimal VKEinzelgewicht { get; set; }
+        public decimal VKGesamtgewicht => VKEinzelgewicht * Menge;
+        public string VKGrundpreisMengeneinheit { get; set; } = string.Empty;
+        public decimal VKMengeBasisGrundpreis { get; set; }
+        public decimal VKUmrechnungsfaktorGrundpreisME { get; set; }
+        // frame contracts (RahmenvertragsHelper of 013)
+        public decimal MengeBasisLoad { get; set; }
+        public PosMerkmalTemp PosMerkmalTemp { get; set; }
+        public int RahmenvertragPositionsHandle { get; set; }
+        /// <summary>Assigns the frame contract: the position keeps its handle (0 is refused with a text).</summary>
+        public bool RahmenvertragValidateAndZuordnung(int rahmenvertragHandle, bool mitMeldung, ref string fehlertext)
+        {
+            if (rahmenvertragHandle <= 0) { fehlertext = "Kein Rahmenvertrag"; return false; }
+            RahmenvertragPositionsHandle = rahmenvertragHandle;
+            return true;
+        }
         public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 

@@ -8,6 +8,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VK = Verkauf,
         EK = Einkauf,
         Bestellung = Einkauf,
+        eaLieferscheinVK = Verkauf,
         KHKVK = Verkauf,
         KHKEK = Einkauf,
         // Framework-contract confirmations (036) are documents of the sales/purchase tables.
