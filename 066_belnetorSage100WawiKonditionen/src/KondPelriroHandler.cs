@@ -4,7 +4,6 @@ using System.Linq;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Extension;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Konditionen.Data;
 using belnetor.Sage100.Wawi.Konditionen.Entities;

@@ -31,7 +31,18 @@ namespace belnetor.Sage100.Wawi.Konditionen
 
         public ApplicationStateInfo Errors { get => _errors; set => _errors = value; }
 
-        public bool IsIdentical(KonditionList identicalTo, Constants.KonditionTyp[] konditionTypes) 
+        public void AddRange(IEnumerable<KonditionAbfItem> items)
+        {
+            foreach (var item in items.ToList()) Add(item);
+        }
+
+        /// <summary>Removes every condition that matches.</summary>
+        public void Remove(System.Func<KonditionAbfItem, bool> match)
+        {
+            foreach (var item in this.Where(match).ToList()) Remove(item);
+        }
+
+        public bool IsIdentical(KonditionList identicalTo, params Constants.KonditionTyp[] konditionTypes) 
         {
             // types to compare
             var toCheckList = konditionTypes == null ? this.ToList() : this.Where(k => konditionTypes.Contains(k.KonditionTyp.GetValueOrDefault())).ToList();

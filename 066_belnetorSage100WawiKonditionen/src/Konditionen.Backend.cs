@@ -10,13 +10,8 @@ using Renlarex.OfficeLine.Wawi.BelegBasic.AbfHelperService;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
-using belnetor.Sage100.Integration.PosTree._Model.GlobalTypes;
-using belnetor.Sage100.Wawi.Konditionen.Helpers;
 using belnetor.Sage100.Wawi.Konditionen.Extensions;
-using belnetor.Sage100.Wawi.Konditionen.CalculationPrototype;
-using belnetor.Sage100.Wawi.Konditionen.Entities.AbfHelperService;
-using belnetor.Sage100.Wawi.Integration.Documentation;
-using belnetor.Shared.FromSage.Mathematic;
+using belnetor.Shared.FromSage;
 using System.Linq.Expressions;
 
 namespace belnetor.Sage100.Wawi.Konditionen

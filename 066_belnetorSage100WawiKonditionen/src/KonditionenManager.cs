@@ -16,7 +16,6 @@ using belnetor.Shared.Tools;
 
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Device;
 using belnetor.Sage100.Integration.Logging;
 
 using Renlarex.OfficeLine.Data.Devices.Main;
@@ -276,7 +275,7 @@ namespace belnetor.Sage100.Wawi.Konditionen
         list = new KonditionList();
         list.AddRange(konds.Where(k => k.BelPosID == pos.Handle));
         // Removes items already assigned, so later lines search a smaller list.
-        konds.Remove(k => k.BelPosID == pos.Handle);
+        konds.RemoveAll(k => k.BelPosID == pos.Handle);
         pos.SetKonditionen(list);
       }
     }

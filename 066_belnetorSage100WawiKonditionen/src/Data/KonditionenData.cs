@@ -5,6 +5,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.Core.Tools;
 using belnetor.Shared.Data;
 using belnetor.Sage100.Integration.Data;
+using static belnetor.Extensions.Data.DapperIntegration;
 using belnetor.Sage100.Wawi.Konditionen.Entities;
 
 namespace belnetor.Sage100.Wawi.Konditionen.Data
@@ -39,8 +40,8 @@ namespace belnetor.Sage100.Wawi.Konditionen.Data
             if (kond == null) return null;
 
             var belPosKondArtikel = KonditionenArtikelData.GetArtikelList(man, konditionId).ToArray();
-            kond.BezeichnungGruppe = GetBezeichnung(man, kond.KonditionGruppe, (int)Constants.KonditionGruppeTyp.Gruppe);
-            kond.BezeichnungListe = GetBezeichnung(man, kond.KonditionListeID, (int)Constants.KonditionGruppeTyp.Liste);
+            kond.BezeichnungGruppe = GetBezeichnung(man, kond.KonditionGruppe, Constants.KonditionGruppeTyp);
+            kond.BezeichnungListe = GetBezeichnung(man, kond.KonditionListeID, Constants.KonditionListeTyp);
             kond.KonditionArtikelList = belPosKondArtikel.Where(a => a.KonditionID == kond.KonditionID).ToList();
             return kond;
         }
@@ -69,8 +70,8 @@ namespace belnetor.Sage100.Wawi.Konditionen.Data
             var bpka = KonditionenArtikelData.GetArtikelList(man, res.Select(k => k.KonditionID).ToArray()).ToArray();
             foreach (KonditionItem kond in res)
             {
-                kond.BezeichnungGruppe = GetBezeichnung(man, kond.KonditionGruppe, (int)Constants.KonditionGruppeTyp.Gruppe);
-                kond.BezeichnungListe = GetBezeichnung(man, kond.KonditionListeID, (int)Constants.KonditionGruppeTyp.Liste);
+                kond.BezeichnungGruppe = GetBezeichnung(man, kond.KonditionGruppe, Constants.KonditionGruppeTyp);
+                kond.BezeichnungListe = GetBezeichnung(man, kond.KonditionListeID, Constants.KonditionListeTyp);
                 kond.KonditionArtikelList = bpka.Where(a => a.KonditionID == kond.KonditionID).ToList();
             }
             return res;

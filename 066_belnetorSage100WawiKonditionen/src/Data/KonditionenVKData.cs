@@ -156,7 +156,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.Data
                 {
                     var error = "Rückstellungskonto muss bei rechnungsunwirksamen Konditionen gesetzt sein. " + kond.BezeichnungListe + "::" + kond.BezeichnungGruppe;
                     Integration.Logging.TraceLog.LogError(error);
-                    pos.Parent.Errors.Add(new(25020, error, severity: Renlarex.OfficeLine.Shared.ApplicationStateSeverity.Information));
+                    pos.Parent.Errors.Add(new Renlarex.OfficeLine.Shared.ApplicationStateInfoItem(25020, error, severity: Renlarex.OfficeLine.Shared.ApplicationStateSeverity.Information));
                     return retVal;
                 }
             }

@@ -1,5 +1,4 @@
 using belnetor.Sage100.Integration.Telrirel;
-using belnetor.Sage100.Integration.Telrirel.Beleg;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.Konditionen.Entities;
 using belnetor.Sage100.Wawi.Konditionen.Preisherkunft;
@@ -16,7 +15,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using belnetor.Sage100.Wawi.Konditionen.Properties;
-using ArtikelMengenart = Renlarex.OfficeLine.Engine.ArtikelMengenart;
+using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 using MengenartFromSage = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Konditionen.Extensions
@@ -388,14 +387,14 @@ namespace belnetor.Sage100.Wawi.Konditionen.Extensions
             }
 
 
-            decimal preis;
+            decimal preis = 0;
             int preislisteId = 0;
             var w = belPos.Parent.Wkz;
             var q = false;
             var nch = belPos.Parent.Waehrung.Nachkommastellen;
                  // Math.Abs makes return and credit lines with negative quantities look up the
                  // same quantity tier as positive lines.
-                 return (Preise.GetVKEinzelpreis(man, belPos.Artikelnummer, belPos.AuspraegungsHandle, belPos.Parent.A0Konto, belPos.Parent.Belegdatum, Math.Abs(menge), out preis, out preislisteId, ref w, false, out q, ref nch)) ? preislisteId : 0;
+                 return (Preise.GetVKEinzelpreis(man, belPos.Artikelnummer, belPos.AuspraegungsHandle, belPos.Parent.A0Konto, belPos.Parent.Belegdatum, Math.Abs(menge), ref preis, ref preislisteId, ref w, false, ref q, ref nch)) ? preislisteId : 0;
 
       
            

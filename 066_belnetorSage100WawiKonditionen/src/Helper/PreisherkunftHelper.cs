@@ -11,9 +11,9 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.BelegProvider;
 using Renlarex.OfficeLine.Wawi.Tools;
-using belnetor.Sage100.Wawi.Konditionen.WawiPositionCalc;
 using Newtonsoft.Json;
 using Renlarex.OfficeLine.Data;
+using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Konditionen.Helper
 {

@@ -1,6 +1,6 @@
 using System;
 using System.Linq;
-using Constants = belnetor.Sage100.Wawi.Konditionen.Data.Constants;
+using Constants = belnetor.Sage100.Wawi.Konditionen.Constants;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Konditionen.Data;
 using belnetor.Sage100.Wawi.Konditionen.Entities;

@@ -18,6 +18,7 @@ namespace Renlarex.OfficeLine.Shared
     {
         public ApplicationStateInfoItem() : this(ApplicationStateSeverity.Error) { }
         public ApplicationStateInfoItem(ApplicationStateSeverity severity) { Severity = severity; }
+        public ApplicationStateInfoItem(int number, string description, ApplicationStateSeverity severity) : this(number, description, null, severity) { }
         public ApplicationStateInfoItem(int number, string description, string source) : this(ApplicationStateSeverity.Error)
         {
             Number = number;

@@ -12,6 +12,8 @@ namespace Renlarex.OfficeLine.Engine
         public decimal Kurs { get; set; } = 1m;
         public bool Floating { get; set; }
 
+        /// <summary>Rounds a cash amount to the currency's decimals.</summary>
+        public decimal RoundCash(decimal value) => Round(value);
         public decimal Round(decimal value) => Math.Round(value, Nachkommastellen, MidpointRounding.AwayFromZero);
         public bool IsFloating(int periode, Waehrung eigenwaehrung) => Floating && eigenwaehrung?.Kennzeichen != Kennzeichen;
         public decimal GetRate(short mandant, int periode) => Kurs;

@@ -7,6 +7,11 @@ namespace Renlarex.OfficeLine.Data.Entities
         Basismengenart = 0,
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
-        Lagermengenart = 3
+        Lagermengenart = 3,
+        // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
+        Basis = Basismengenart,
+        Handel = Handelsmengenart,
+        Handelsmenge = Handelsmengenart,
+        Verpackung = Verpackungsmengenart
     }
 }

@@ -38,5 +38,55 @@ namespace Renlarex.OfficeLine.Wawi.Basic
                 }
             }
         }
+
+        /// <summary>Sales price of the article for the customer's price list (ELBELORKontokorrent.Preisliste) at the quantity
+        /// tier (ELBELORVKPreise: highest AbMenge not above the quantity, valid on the date); without a row for that list, the
+        /// lowest list that has one. False when there is none.</summary>
+        public static bool GetVKEinzelpreis(Mandant man, string artikelnummer, int auspraegungId, string konto, DateTime datum, decimal menge,
+            ref decimal preis, ref int preisliste, ref string wkz, bool mitZuschlagsartikel, ref bool istPauschal, ref short nachkommastellen)
+        {
+            var kundenListe = Convert.ToInt32(Scalar(man, "SELECT COALESCE(MAX(Preisliste), 0) FROM ELBELORKontokorrent WHERE Mandant = @man AND Kto = @kto", ("man", man.Id), ("kto", konto)), CultureInfo.InvariantCulture);
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "SELECT Preisliste, Einzelpreis, Wkz FROM ELBELORVKPreise WHERE Mandant = @man AND Artikelnummer = @art AND AuspraegungID = @ausp AND AbMenge <= @menge "
+                    + "AND (GueltigAb IS NULL OR GueltigAb <= @d) AND (GueltigBis IS NULL OR GueltigBis >= @d) ORDER BY CASE WHEN Preisliste = @liste THEN 0 ELSE 1 END, Preisliste, AbMenge DESC";
+                foreach (var (n, v) in new (string, object)[] { ("man", man.Id), ("art", artikelnummer), ("ausp", auspraegungId), ("menge", menge), ("d", datum.Date), ("liste", kundenListe) })
+                    Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, n, v ?? DBNull.Value);
+                using (var r = cmd.ExecuteReader())
+                {
+                    if (!r.Read()) return false;
+                    preisliste = Convert.ToInt32(r.GetValue(0), CultureInfo.InvariantCulture);
+                    preis = Convert.ToDecimal(r.GetValue(1), CultureInfo.InvariantCulture);
+                    if (!r.IsDBNull(2)) wkz = r.GetString(2);
+                    return true;
+                }
+            }
+        }
+
+        /// <summary>Discount rate of the article for the customer's discount list (ELBELORKontokorrent.Rabattliste) at the
+        /// quantity tier (ELBELORVKRabatte). False when there is none.</summary>
+        public static bool GetVKRabattsatz(Mandant man, string artikelnummer, int auspraegungId, string konto, DateTime datum, decimal menge,
+            ref decimal rabattsatz, ref int rabattliste, ref bool istListeX)
+        {
+            var liste = Convert.ToInt32(Scalar(man, "SELECT COALESCE(MAX(Rabattliste), 0) FROM ELBELORKontokorrent WHERE Mandant = @man AND Kto = @kto", ("man", man.Id), ("kto", konto)), CultureInfo.InvariantCulture);
+            var satz = Scalar(man, "SELECT Rabattsatz FROM ELBELORVKRabatte WHERE Mandant = @man AND Rabattliste = @liste AND Artikelnummer = @art AND AbMenge <= @menge ORDER BY AbMenge DESC LIMIT 1",
+                ("man", man.Id), ("liste", liste), ("art", artikelnummer), ("menge", menge));
+            if (satz == null || satz is DBNull) return false;
+            rabattsatz = Convert.ToDecimal(satz, CultureInfo.InvariantCulture);
+            rabattliste = liste;
+            return true;
+        }
+
+        private static object Scalar(Mandant man, string sql, params (string, object)[] args)
+        {
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = sql;
+                foreach (var (n, v) in args) Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, n, v ?? DBNull.Value);
+                return cmd.ExecuteScalar();
+            }
+        }
     }
 }

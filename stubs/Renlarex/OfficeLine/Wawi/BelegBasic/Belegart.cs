@@ -7,6 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
     {
         public Erfassungsart Erfassungsart { get; set; }
         public string Kennzeichen { get; set; }
+        /// <summary>Sign of the document type in the revenue statistics (1, -1 for credit notes, 0 none).</summary>
+        public short StatistikUmsatzWirkung { get; set; }
         public string Bezeichnung { get; set; }
         public string Nummernkreis { get; set; }
         public bool FibuUebergabe { get; set; }

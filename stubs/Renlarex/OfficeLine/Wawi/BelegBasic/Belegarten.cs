@@ -69,7 +69,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
                         GleichgewichtsStatistikBerechnet = Flag(r, "GGBerechnet"),
                         GleichgewichtsStatistikBerechnetWirkung = Short(r, "GGBerechnetWirkung"),
                         GleichgewichtsStatistikRetour = Flag(r, "GGRetour"),
-                        GleichgewichtsStatistikKommissionGeliefert = Flag(r, "GGKommissionGeliefert")
+                        GleichgewichtsStatistikKommissionGeliefert = Flag(r, "GGKommissionGeliefert"),
+                        StatistikUmsatzWirkung = Short(r, "StatistikUmsatzWirkung")
                     };
                 }
             }

@@ -301,9 +301,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return Errors.NumberOfErrors == 0;
         }
 
-        public void Calculate(bool mitPositionen = true)
+        public void Calculate(bool calcPos = true)
         {
-            if (mitPositionen) foreach (var p in Positionen) p.Calculate();
+            if (calcPos) foreach (var p in Positionen) p.Calculate();
             Bruttobetrag = Positionen.Sum(p => p.Gesamtpreis);
         }
 
@@ -536,6 +536,17 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Matchcode { get; set; } = string.Empty;
         public string Memo { get; set; } = string.Empty;
         public string Rabatttext1 { get; set; } = string.Empty;
+        public decimal Rabattbasis1 { get; set; }
+        public decimal Rabattbasis2 { get; set; }
+        public decimal Rabattbasis3 { get; set; }
+        /// <summary>The document's currency (Wkz).</summary>
+        public Waehrung Waehrung => Mandant.WaehrungsManager.GetWaehrung(Wkz);
+        /// <summary>Gross amount in the company's own currency.</summary>
+        public decimal BruttobetragEW => Fremdwaehrungskurs == 0m ? Bruttobetrag : Math.Round(Bruttobetrag / Fremdwaehrungskurs, 2);
+        /// <summary>Amount after the document discounts.</summary>
+        public decimal Nettobetrag => Bruttobetrag - Rabattbetrag1 - Rabattbetrag2 - Rabattbetrag3;
+        /// <summary>Saved positions removed from the document (deleted on save).</summary>
+        public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public string Rabatttext2 { get; set; } = string.Empty;
         public string Rabatttext3 { get; set; } = string.Empty;
         public string Referenznummer { get; set; } = string.Empty;

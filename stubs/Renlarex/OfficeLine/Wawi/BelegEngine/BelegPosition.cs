@@ -92,6 +92,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + (artikelnummer ?? string.Empty).Replace("'", "''") + "'";
             if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0) return;
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
+            Artikelgruppe = man.MainDevice.Lookup.GetString("Artikelgruppe", "ELBELORArtikel", where);
+            if (!string.IsNullOrEmpty(Artikelgruppe) && man.MainDevice.Lookup.RowCount("*", "ELBELORArtikelgruppen", "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'") > 0)
+            {
+                var g = "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'";
+                Vaterartikelgruppe = man.MainDevice.Lookup.GetString("VaterArtikelgruppe", "ELBELORArtikelgruppen", g);
+                Hauptartikelgruppe = man.MainDevice.Lookup.GetString("Hauptartikelgruppe", "ELBELORArtikelgruppen", g);
+            }
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
         }
@@ -144,7 +151,27 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Menge of the position's quantity kind for a base quantity.</summary>
         public decimal get_MengeMitMengenart(decimal mengeBasis, short nks) => Math.Round(mengeBasis / Faktor(), nks);
 
-        public void Calculate() => Gesamtpreis = Math.Round(Menge * Einzelpreis, 2);
+        public void Calculate()
+        {
+            RabattBetrag = Math.Round(Menge * Einzelpreis * Rabatt / 100m, 2);
+            Gesamtpreis = Math.Round(Menge * Einzelpreis, 2) - RabattBetrag;
+        }
+
+        /// <summary>Gross profit: total price less the average purchase price of the base quantity.</summary>
+        public void CalculateRoherloes() => VKRoherloes = Gesamtpreis - Math.Round(VKMittlererEKPreis * MengeBasis, 2);
+
+        public decimal Rabatt { get; set; }
+        public decimal RabattBetrag { get; set; }
+        public bool VKIstRabattfaehig { get; set; } = true;
+        public decimal VKMittlererEKPreis { get; set; }
+        public string Kostenstelle { get; set; } = string.Empty;
+        public string Kostentraeger { get; set; } = string.Empty;
+        /// <summary>Net total in the document's currency.</summary>
+        public decimal GesamtpreisIntern => Gesamtpreis;
+        /// <summary>Article group of the position's article, its parent group and main group (ELBELORArtikelgruppen).</summary>
+        public string Artikelgruppe { get; set; }
+        public string Vaterartikelgruppe { get; set; }
+        public string Hauptartikelgruppe { get; set; }
 
         public void RefreshArtikelpreis() { }
         public void RefreshMittlererEKPreis() { }

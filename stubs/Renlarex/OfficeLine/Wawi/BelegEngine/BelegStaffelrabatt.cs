@@ -7,7 +7,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         public Beleg Parent { get; }
         public int Handle { get; set; }
-        public short Rabattart { get; set; }
+        public string Rabattart { get; set; }
         public short Rabattbasis { get; set; }
         public decimal RabattProzent { get; set; }
         public decimal Rabattwert { get; set; }

@@ -11,6 +11,18 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikelkalkulation = 5,
         Reserviert = 6,
         TauschAustauschposition = 7,
-        LagerpositionBiotechnologie = 8
+        LagerpositionBiotechnologie = 8,
+        // further kinds the conditions code (066) names
+        Normalartikel = Artikel,
+        Stkl = 9,
+        Serviceartikel = 10,
+        KonditionsArtikel = 11,
+        VerkaufspreisTeamPositionen = 12,
+        TeilfakturaAnzahlung = 13,
+        Freitext = 14,
+        Instruktion = 15,
+        KommentarLangtext = 16,
+        Zwischensumme = 17,
+        Gruppensumme = 18
     }
 }

@@ -1,0 +1,11 @@
+// Stand-in for the Renlarex host: the kind of an account (Renlarex.OfficeLine.Engine.KontoType).
+namespace Renlarex.OfficeLine.Engine
+{
+    public enum KontoType : short
+    {
+        Sachkonto = 0,
+        Konto = 1,
+        Kostenstelle = 2,
+        Kostentraeger = 3
+    }
+}

@@ -1,0 +1,53 @@
+// Stand-in for the Renlarex host: the booking a Transaktion writes (Renlarex.OfficeLine.Pelriro.Buchungsautomat.Buchung)
+// with its cost bookings and open items.
+using System;
+using System.Collections.Generic;
+using Renlarex.OfficeLine.Engine;
+
+namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
+{
+    public class Buchung
+    {
+        public short Journal { get; set; }
+        public int Periode { get; set; }
+        public int SitzungsHandle { get; set; }
+        public Konto KontoSoll { get; set; }
+        public Konto KontoHaben { get; set; }
+        public DateTime BelegDatum { get; set; }
+        public DateTime BuchungsDatum { get; set; }
+        public string BelegNummer { get; set; }
+        public string BuchungsText { get; set; }
+        public decimal BuchungsBetrag { get; set; }
+        public decimal BuchungsBetragEW { get; set; }
+        public int Attribut { get; set; }
+        public KostenBuchungCollection KostenBuchungenSoll { get; } = new KostenBuchungCollection();
+        public OPPositionCollection OPPositionen { get; } = new OPPositionCollection();
+    }
+
+    public class KostenBuchung
+    {
+        public decimal Betrag { get; set; }
+        public decimal BetragEW { get; set; }
+        public string KostenstellenNummer { get; set; }
+        public string KostentraegerNummer { get; set; }
+    }
+
+    public class KostenBuchungCollection : List<KostenBuchung>
+    {
+        public KostenBuchung Add() { var k = new KostenBuchung(); Add(k); return k; }
+    }
+
+    public class OPPosition
+    {
+        public decimal Betrag { get; set; }
+        public string KontokorrentNummer { get; set; }
+        public short KontoTyp { get; set; }
+        public string OPNummer { get; set; }
+        public DateTime Datum { get; set; }
+    }
+
+    public class OPPositionCollection : List<OPPosition>
+    {
+        public OPPosition Add() { var o = new OPPosition(); Add(o); return o; }
+    }
+}

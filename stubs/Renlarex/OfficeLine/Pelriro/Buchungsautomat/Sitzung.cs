@@ -1,0 +1,25 @@
+// Stand-in for the Renlarex host: a booking session of the accounting (Renlarex.OfficeLine.Pelriro.Buchungsautomat.Sitzung),
+// a row of ELBELORBuchungssitzungen; GetCurrentHandle reuses the open session of the same period and name or opens one.
+using System;
+using Renlarex.OfficeLine.Engine;
+
+namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
+{
+    public class Sitzung
+    {
+        private readonly Mandant _man;
+
+        public Sitzung(Mandant man) { _man = man; }
+
+        public int GetCurrentHandle(int periode, string bezeichnung, DateTime datum, int journal, int typ, string benutzer, bool anlegen, bool exklusiv)
+        {
+            var h = Convert.ToInt32(Transaktion.Scalar(_man, "SELECT COALESCE(MAX(Handle), 0) FROM ELBELORBuchungssitzungen WHERE Mandant = @m AND Periode = @p AND Bezeichnung = @b AND IstOffen = -1",
+                ("m", _man.Id), ("p", periode), ("b", bezeichnung)));
+            if (h > 0 || !anlegen) return h;
+            h = _man.MainDevice.GetTan("Buchungssitzung", _man.Id);
+            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungssitzungen (Mandant, Handle, Periode, Bezeichnung, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @p, @b, @d, @j, @u, -1)",
+                ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
+            return h;
+        }
+    }
+}
