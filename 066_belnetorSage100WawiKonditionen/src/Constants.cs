@@ -50,6 +50,8 @@ namespace belnetor.Sage100.Wawi.Konditionen
             StaffelRabatt = 4,
             BasisWirksam = 5,
             SonderPreis = 6,
+            // the name the print add-in (068) gives the invoice-effective conditions it lists
+            Konditionssatz = Rechnungswirksam,
         }
 
         public enum StaffelKonditionModus : short

@@ -60,6 +60,19 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.VKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                case L.PrintVKInitTables:
+                case L.PrintVKBelegKopf:
+                case L.PrintVKArtikelpos:
+                case L.PrintVKTextPos:
+                case L.PrintVKUpdateTables:
+                    // the print run: ConnectionID=<n> (default 1) InfodruckHandle=<n> CurrentTableItemIndex=<n>
+                    return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
+                    {
+                        ConnectionID = args.TryGetValue("ConnectionID", out var cid) ? int.Parse(cid, CultureInfo.InvariantCulture) : 1,
+                        InfodruckHandle = args.TryGetValue("InfodruckHandle", out var ih) ? int.Parse(ih, CultureInfo.InvariantCulture) : 0,
+                        InfodruckDatum = DateTime.Today,
+                        CurrentTableItemIndex = args.TryGetValue("CurrentTableItemIndex", out var ti) ? int.Parse(ti, CultureInfo.InvariantCulture) : 0
+                    };
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -1,6 +1,5 @@
 namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.BusinessProcesses
 {
-    using Constants;
     using Entities;
     using Helper;
     using Integration.Logging;

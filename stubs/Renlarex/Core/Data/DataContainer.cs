@@ -29,5 +29,7 @@ namespace Renlarex.Core.Data
         public bool ContainsChild(string name) => _children.ContainsKey(name);
         public object GetChild(string name) => _children.TryGetValue(name, out var c) ? c : null;
         public void SetChild(object child, string name) => _children[name] = child;
+        public T GetChild<T>(string name) => GetChild(name) is T c ? c : default(T);
+        public void SetChild<T>(T child, string name) => _children[name] = child;
     }
 }

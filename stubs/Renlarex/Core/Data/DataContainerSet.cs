@@ -6,4 +6,9 @@ namespace Renlarex.Core.Data
     public class DataContainerSet : List<DataContainer>
     {
     }
+
+    /// <summary>A typed child table: containers of one kind.</summary>
+    public class DataContainerSet<T> : List<T> where T : DataContainer
+    {
+    }
 }

@@ -8,5 +8,6 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VK = Verkauf,
         EK = Einkauf,
         Bestellung = Einkauf,
+        ErfBelegVK = Verkauf,
     }
 }

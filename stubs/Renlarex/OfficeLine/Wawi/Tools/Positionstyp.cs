@@ -6,6 +6,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = 1,
         Artikelposition = Artikel,
         Textinformation = 2,
+        ArtikelText = Textinformation,
         Kommentar = 3,
         Dienstleistung = 4,
         Artikelkalkulation = 5,
