@@ -2193,3 +2193,184 @@ GO
 GO
 ALTER TABLE ELBELORLagerbewegungsarten ADD USER_IstAbsatzplanKIWirksam smallint NULL
 GO
+-- 066 068 145 (conditions): price/discount lists, accounts, fixed accounts, booking matrix, tax table, accounting
+-- journal with cost bookings and open items, booking sessions, the counter procedure spSysTan, revenue sign of document types
+CREATE TABLE ELBELORPreislisten (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    USER_KonditionUnterdruecken smallint NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORRabattlisten (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORVKPreise (
+    Mandant smallint NOT NULL,
+    Preisliste int NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL DEFAULT 0,
+    AbMenge decimal(19,6) NOT NULL DEFAULT 0,
+    Einzelpreis decimal(19,6) NOT NULL,
+    Wkz varchar(3) NULL,
+    GueltigAb datetime NULL,
+    GueltigBis datetime NULL
+)
+GO
+CREATE TABLE ELBELORVKRabatte (
+    Mandant smallint NOT NULL,
+    Rabattliste int NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AbMenge decimal(19,6) NOT NULL DEFAULT 0,
+    Rabattsatz decimal(19,6) NOT NULL
+)
+GO
+CREATE TABLE ELBELORSachkonten (
+    Mandant smallint NOT NULL,
+    Kto varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    KtoArt varchar(255) NULL,
+    Preset varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kto)
+)
+GO
+CREATE TABLE ELBELORKostenstellen (
+    Mandant smallint NOT NULL,
+    Kostenstelle varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kostenstelle)
+)
+GO
+CREATE TABLE ELBELORKostentraeger (
+    Mandant smallint NOT NULL,
+    Kostentraeger varchar(255) NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, Kostentraeger)
+)
+GO
+CREATE TABLE ELBELORFestkonten (
+    Mandant smallint NOT NULL,
+    Typ smallint NOT NULL,
+    AbPeriode int NOT NULL DEFAULT 0,
+    Kto varchar(255) NULL
+)
+GO
+CREATE TABLE ELBELORBuchungsmatrix (
+    Mandant smallint NULL,
+    SollKto varchar(255) NULL,
+    SollArt varchar(255) NULL,
+    HabenKto varchar(255) NULL,
+    HabenArt varchar(255) NULL,
+    OpEingabe smallint NULL,
+    OpVzt smallint NULL,
+    Saldovortrag smallint NULL,
+    Summenvortrag smallint NULL,
+    Steuerauswahl smallint NULL,
+    Steuervorschlag varchar(255) NULL,
+    Anlagenbuchungen int NULL,
+    Beschreibung varchar(255) NULL,
+    Benutzermeldung int NULL,
+    Buchungstext varchar(255) NULL
+)
+GO
+CREATE TABLE ELBELORSteuertabelle (
+    Land varchar(255) NOT NULL,
+    Steuercode smallint NOT NULL,
+    Steuersatz decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELORBuchungssitzungen (
+    Mandant smallint NOT NULL,
+    Handle int NOT NULL,
+    Periode int NULL,
+    Bezeichnung varchar(255) NULL,
+    Datum datetime NULL,
+    Journal smallint NULL,
+    Benutzer varchar(255) NULL,
+    IstOffen smallint NULL,
+    PRIMARY KEY (Mandant, Handle)
+)
+GO
+CREATE TABLE ELBELORBuchungsjournal (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    SitzungsHandle int NULL,
+    Journal smallint NULL,
+    Periode int NULL,
+    BelegDatum datetime NULL,
+    BuchungsDatum datetime NULL,
+    BelegNummer varchar(255) NULL,
+    BuchungsText varchar(255) NULL,
+    KontoSoll varchar(255) NULL,
+    KontoHaben varchar(255) NULL,
+    Betrag decimal(19,6) NULL,
+    BetragEW decimal(19,6) NULL,
+    Attribut int NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+CREATE TABLE ELBELORKostenbuchungen (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Kostenstelle varchar(255) NULL,
+    Kostentraeger varchar(255) NULL,
+    Betrag decimal(19,6) NULL,
+    BetragEW decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELOROffenePosten (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    OPNummer varchar(255) NULL,
+    Kto varchar(255) NULL,
+    KontoTyp smallint NULL,
+    Betrag decimal(19,6) NULL,
+    Datum datetime NULL
+)
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikUmsatzWirkung smallint NULL
+GO
+CREATE PROCEDURE spSysTan @Mandant smallint, @Table varchar(255), @Increment int, @Tan int OUTPUT
+AS
+BEGIN
+    UPDATE USysTan SET Wert = Wert + @Increment WHERE Name = @Table AND Mandant = @Mandant
+    IF (@@ROWCOUNT = 0) INSERT INTO USysTan (Name, Mandant, Wert) VALUES (@Table, @Mandant, @Increment)
+    SET @Tan = (SELECT Wert FROM USysTan WHERE Name = @Table AND Mandant = @Mandant)
+END
+GO
+-- 066 (conditions): the user-defined fields the conditions add to customers, document types, documents and positions
+ALTER TABLE ELBELORKontokorrent ADD USER_Konditionsliste varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_IstStaffelKonditionenAuto smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Konditionsliste varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_IstPreisbasisLiefertermin smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_IstStaffelKonditionenAuto smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_KondBasisWirksamBetrag decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondEinzelPreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondOriginalPreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondOriginalPreisManuell smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondOriginalRabatt decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionUnterdruecken smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenBetrag decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenBetragNichtWirksam decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenSatz decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenSatzNichtWirksam decimal(19,6) NULL
+GO

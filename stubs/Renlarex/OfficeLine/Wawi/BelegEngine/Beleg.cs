@@ -246,6 +246,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
+                // the document's user-defined fields (USER_* columns)
+                for (int i = 0; i < r.FieldCount; i++)
+                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        SetUserProperty(r.GetName(i), r.IsDBNull(i) ? null : r.GetValue(i));
             }
             Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle, VorID = VorgangsHandle };
             Vorgaenge.Clear();
@@ -553,6 +557,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Referenzzeichen { get; set; } = string.Empty;
         public BelegSteuerCollection Steuern { get; set; } = new BelegSteuerCollection();
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
+
+        /// <summary>Sets a user-defined field of the document (added when the document has none of that name).</summary>
+        public void SetUserProperty(string name, object value)
+        {
+            var f = UserProperties[name];
+            if (f == null) UserProperties.Add(f = new UserDefinedField(name, name, 0, false, null, true, null));
+            f.Value = value;
+        }
         public string VKAbladestelle { get; set; } = string.Empty;
         public decimal VKGewicht { get; set; }
         public decimal VKGewichtDifferenzbeleg { get; set; }

@@ -1,0 +1,70 @@
+-- Conditions (066): condition definitions, their article filters and the conditions stored per sales document position.
+CREATE TABLE abaKonditionen (
+    Mandant smallint NOT NULL,
+    KonditionID int NOT NULL,
+    Ebene smallint NULL,
+    KonditionListeID varchar(255) NULL,
+    KonditionGruppe varchar(255) NULL,
+    KonditionSatz decimal(19,6) NULL,
+    GueltigVon datetime NULL,
+    GueltigBis datetime NULL,
+    ErloesminderungsKonto varchar(255) NULL,
+    RueckstellungKonto varchar(255) NULL,
+    DezimalstellenPreis smallint NULL,
+    DezimalstellenSatz smallint NULL,
+    KonditionTyp smallint NULL,
+    StaffelMenge decimal(19,6) NULL,
+    StaffelME int NULL,
+    Qualifier varchar(255) NULL,
+    StaffelKonditionModus smallint NULL,
+    Kunden varchar(max) NULL,
+    UUID varchar(255) NULL,
+    Sonderpreis decimal(19,6) NULL,
+    AlleArtikelBeruecksichtigen smallint NULL,
+    PRIMARY KEY (Mandant, KonditionID)
+)
+GO
+CREATE TABLE abaKonditionArtikel (
+    Mandant smallint NOT NULL,
+    KonditionID int NOT NULL,
+    Hauptartikelgruppe varchar(255) NULL,
+    Vaterartikelgruppe varchar(255) NULL,
+    Artikelgruppe varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID varchar(255) NULL,
+    StaffelPreis decimal(19,6) NULL,
+    StaffelRabatt decimal(19,6) NULL,
+    SonderPreis decimal(19,6) NULL
+)
+GO
+CREATE TABLE abaKondVKBelPos (
+    Mandant smallint NOT NULL,
+    BelId int NOT NULL,
+    BelPosID int NOT NULL,
+    KonditionID int NOT NULL,
+    Ebene smallint NULL,
+    KonditionListeID varchar(255) NULL,
+    KonditionGruppe varchar(255) NULL,
+    KonditionSatz decimal(19,6) NULL,
+    GueltigVon datetime NULL,
+    GueltigBis datetime NULL,
+    ErloesminderungsKonto varchar(255) NULL,
+    RueckstellungKonto varchar(255) NULL,
+    DezimalstellenPreis smallint NULL,
+    DezimalstellenSatz smallint NULL,
+    KonditionTyp smallint NULL,
+    StaffelMenge decimal(19,6) NULL,
+    StaffelME int NULL,
+    Qualifier varchar(255) NULL,
+    StaffelKonditionModus smallint NULL,
+    Kunden varchar(max) NULL,
+    UUID varchar(255) NULL,
+    Sonderpreis decimal(19,6) NULL,
+    AlleArtikelBeruecksichtigen smallint NULL,
+    Tan int NULL,
+    Basis decimal(19,6) NULL,
+    BasisEW decimal(19,6) NULL,
+    Betrag decimal(19,6) NULL,
+    BetragEW decimal(19,6) NULL
+)
+GO
