@@ -37,12 +37,32 @@ namespace Renlarex.OfficeLine.Data
         public IDbConnection RealConnection => _owner.Connection;
         public IDbTransaction RealTransaction => _owner.Transaction;
 
-        /// <summary>A new open connection on the same database (outside the device's transaction).</summary>
+        /// <summary>A new open connection on the same database (outside the device's transaction). While the device holds
+        /// a write transaction SQLite admits no second writer: the clone then works on the device's connection (what it
+        /// writes, e.g. a counter drawn by GetTanClonedConnection, ends with that transaction), and closing it leaves that open.</summary>
         public IDbConnection CloneRealConnection()
         {
+            if (_owner.Transaction != null) return new SharedConnection(_owner.Connection);
             var c = new TSqlConnection(_owner.Connection.ConnectionString);
             c.Open();
             return c;
+        }
+
+        private sealed class SharedConnection : IDbConnection
+        {
+            private readonly IDbConnection _inner;
+            public SharedConnection(IDbConnection inner) { _inner = inner; }
+            public string ConnectionString { get => _inner.ConnectionString; set { } }
+            public int ConnectionTimeout => _inner.ConnectionTimeout;
+            public string Database => _inner.Database;
+            public ConnectionState State => _inner.State;
+            public IDbTransaction BeginTransaction() => _inner.BeginTransaction();
+            public IDbTransaction BeginTransaction(IsolationLevel il) => _inner.BeginTransaction(il);
+            public void ChangeDatabase(string databaseName) { }
+            public void Close() { }
+            public IDbCommand CreateCommand() => _inner.CreateCommand();
+            public void Open() { }
+            public void Dispose() { }
         }
     }
 
@@ -364,11 +384,10 @@ namespace Renlarex.OfficeLine.Data
 
         /// <summary>The value, or <paramref name="defaultValue"/> when there is no row or it is NULL.</summary>
         public object GetValue(string field, string table, string where, object defaultValue) => GetValue(field, table, where) ?? defaultValue;
-        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where, defaultValue));
-        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where, defaultValue));
 
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 
+        public int RowCount(string table, string where) => RowCount("*", table, where);
         public int RowCount(string field, string table, string where)
         {
             var sb = new StringBuilder("SELECT COUNT(").Append(string.IsNullOrWhiteSpace(field) ? "*" : field).Append(") FROM ").Append(table);
@@ -384,6 +403,8 @@ namespace Renlarex.OfficeLine.Data
         public DateTime GetDateTime(string field, string table, string where) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where));
 
         // With a default: the value when no row (or NULL) is found.
+        public string GetString(string field, string table, string where, string defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToString(GetValue(field, table, where) ?? defaultValue);
+        public int GetInt32(string field, string table, string where, int defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt32(GetValue(field, table, where) ?? defaultValue);
         public short GetInt16(string field, string table, string where, short defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToInt16(GetValue(field, table, where) ?? defaultValue);
         public bool GetBoolean(string field, string table, string where, bool defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(GetValue(field, table, where) ?? defaultValue);
         public decimal GetDecimal(string field, string table, string where, decimal defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where) ?? defaultValue);

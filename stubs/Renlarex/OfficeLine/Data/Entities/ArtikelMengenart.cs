@@ -8,10 +8,23 @@ namespace Renlarex.OfficeLine.Data.Entities
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
         Lagermengenart = 3,
+<<<<<<< HEAD
         // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
         Basis = Basismengenart,
         Handel = Handelsmengenart,
         Handelsmenge = Handelsmengenart,
         Verpackung = Verpackungsmengenart
+=======
+        // names used by the price entry (057) and trade kits (048); Alle: a price valid for every kind
+        Basismenge = Basismengenart,
+        Handelsmenge = Handelsmengenart,
+        Verpackungsmenge = Verpackungsmengenart,
+        Alle = -1,
+        // names of the trade kits (115)
+        Artikelmengeart_Unbekannt = Alle,
+        Artikelmengeart_Basiseinheit = Basismengenart,
+        Artikelmengeart_Handelseinheit = Handelsmengenart,
+        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart
+>>>>>>> main
     }
 }

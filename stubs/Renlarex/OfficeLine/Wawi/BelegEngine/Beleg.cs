@@ -27,6 +27,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class BelegDataServiceTransfer
     {
         public bool IstBearbeitbar { get; set; }
+        public int AnzZubehoerLoeschen { get; set; }
+        public int AnzTextposLoeschen { get; set; }
+        public int VKUrsprungsHandleGeloescht { get; set; }
         public string VKProjektnummerErfassung { get; set; }
         public bool HatSteuerAenderung { get; set; }
         public bool IstBelegUebernahmeMoeglich { get; set; }
@@ -152,13 +155,29 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Angebotsstatus VKAngebotsstatus { get; set; }
         public bool GetKommissionierung { get; set; }
         public LagerJob LagerJob { get; set; }
-        public BelegPositionCollection Positionen { get; }
+        public BelegPositionCollection Positionen { get; set; }
+        public DateTime Valutadatum { get; set; }
+        /// <summary>The document type is a framework-contract (RAV) type; the stand-in knows none.</summary>
+        public bool IstRavBelegart() => false;
+        public bool IstVorverkaufsbeleg { get; set; }
+        public int VKUrsprungsHandleTemporaer { get; set; }
+
+        /// <summary>A new temporary origin handle (negative, below every one in the document) in VKUrsprungsHandleTemporaer;
+        /// the engine calls it privately, 048 through reflection.</summary>
+        private void VKNewTempUrsprungsHandle()
+            => VKUrsprungsHandleTemporaer = Math.Min(Math.Min(0, VKUrsprungsHandleTemporaer), Positionen.Select(p => p.VKUrsprungsHandle).DefaultIfEmpty(0).Min()) - 1;
+
+        /// <summary>The number for a new position of the type at <paramref name="reihenfolge"/>: one more than the highest number so far.</summary>
+        public string GetNextPositionnumber(Positionstyp positionstyp, int reihenfolge, bool einfuegen)
+            => (Positionen.Select(p => int.TryParse(p.Positionsnummer, out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString(CultureInfo.InvariantCulture);
         public BelegZkdCollection ZKDs { get; set; } = new BelegZkdCollection();
         public BelegZuschlagCollection Zuschlaege { get; set; } = new BelegZuschlagCollection();
         public BelegStaffelrabattCollection Staffelrabatte { get; set; } = new BelegStaffelrabattCollection();
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        /// <summary>Saved positions removed from the document (deleted on save).</summary>
+        public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();
 
         private IDbCommand Command(string sql, params object[] nameValues)
@@ -246,10 +265,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
+<<<<<<< HEAD
                 // the document's user-defined fields (USER_* columns)
                 for (int i = 0; i < r.FieldCount; i++)
                     if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
                         SetUserProperty(r.GetName(i), r.IsDBNull(i) ? null : r.GetValue(i));
+=======
+                for (int i = 0; i < r.FieldCount; i++)
+                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        UserProperty[r.GetName(i)] = r.IsDBNull(i) ? null : r.GetValue(i);
+>>>>>>> main
             }
             Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle, VorID = VorgangsHandle };
             Vorgaenge.Clear();
@@ -305,7 +330,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return Errors.NumberOfErrors == 0;
         }
 
+<<<<<<< HEAD
         public void Calculate(bool calcPos = true)
+=======
+        public void Calculate(bool mitPositionen, bool mitZuschlaegen) => Calculate(mitPositionen);
+
+        public void Calculate(bool mitPositionen = true)
+>>>>>>> main
         {
             if (calcPos) foreach (var p in Positionen) p.Calculate();
             Bruttobetrag = Positionen.Sum(p => p.Gesamtpreis);
@@ -353,6 +384,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 foreach (var p in Positionen)
                 {
                     if (p.Handle == 0) p.Handle = NewId(PositionTable, "BelPosID");
+                    p.BelegHandle = Handle;
                     var values = new List<object> { "BelID", Handle, "Position", p.Positionsnummer, "Positionstyp", (int)p.Positionstyp, "Artikelnummer", p.Artikelnummer,
                         "AuspraegungID", p.AuspraegungsHandle, "Bezeichnung1", p.Bezeichnung1, "Mengeneinheit", p.Mengeneinheit, "Menge", p.Menge, "MengeBasis", p.MengeBasis,
                         "Einzelpreis", p.Einzelpreis, "Gesamtpreis", p.Gesamtpreis, "VorPosID", p.VorgangspositionsHandle, "ReferenzBelPosID", p.HandleReferenz,
@@ -436,6 +468,35 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             }
             Renumber();
         }
+
+        /// <summary>A new document of type <paramref name="belegKennzeichen"/> with date and fiscal year.</summary>
+        public void Initialize(string belegKennzeichen, DateTime belegdatum, short belegjahr)
+        {
+            Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, belegKennzeichen);
+            Belegdatum = belegdatum;
+            Belegjahr = belegjahr;
+            Periode = belegdatum.Year * 1000 + belegdatum.Month;
+        }
+
+        /// <summary>Sets the account (ELBELORKontokorrent); false with an error when it does not exist.</summary>
+        public bool SetKonto(string konto, bool mitRefresh)
+        {
+            var where = "Mandant = " + Mandant.Id + " AND Kto = '" + (konto ?? string.Empty).Replace("'", "''") + "'";
+            if (Mandant.MainDevice.Lookup.RowCount("*", "ELBELORKontokorrent", where) == 0)
+            {
+                Errors.AppendError(25020, "Konto '" + konto + "' nicht gefunden.");
+                return false;
+            }
+            A0Konto = konto;
+            VKRechnungsempfaenger = konto;
+            A0Matchcode = Mandant.MainDevice.Lookup.GetString("Matchcode", "ELBELORKontokorrent", where) ?? string.Empty;
+            return true;
+        }
+
+        /// <summary>Obligatory surcharges, graduated discounts and standard texts of the account: the stand-in keeps none.</summary>
+        public void ReadObligatorischeZuschlaege() { }
+        public void ReadObligatorischeStaffelrabatte() { }
+        public void ReadStandardTexte(bool mitPositionen) { }
 
         public void TransformFromAnzahlungsrechnung() { }
         public void ErmittleProjektAndStornoFlags() { }
@@ -557,6 +618,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Referenzzeichen { get; set; } = string.Empty;
         public BelegSteuerCollection Steuern { get; set; } = new BelegSteuerCollection();
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
+<<<<<<< HEAD
 
         /// <summary>Sets a user-defined field of the document (added when the document has none of that name).</summary>
         public void SetUserProperty(string name, object value)
@@ -565,6 +627,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             if (f == null) UserProperties.Add(f = new UserDefinedField(name, name, 0, false, null, true, null));
             f.Value = value;
         }
+=======
+        /// <summary>UserProperty(name) (VB): the value of a user field of the document.</summary>
+        public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
+>>>>>>> main
         public string VKAbladestelle { get; set; } = string.Empty;
         public decimal VKGewicht { get; set; }
         public decimal VKGewichtDifferenzbeleg { get; set; }

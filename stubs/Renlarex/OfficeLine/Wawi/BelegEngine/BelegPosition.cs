@@ -15,11 +15,19 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
     public class BelegPositionVerursacherCollection : List<BelegPositionVerursacher> { }
 
+    /// <summary>Data service flags of a position (BelegPosition.DataServiceTransfer).</summary>
+    public class BelegPositionDataServiceTransfer
+    {
+        public bool VKZubehoerLoeschen { get; set; }
+        public bool TextposLoeschen { get; set; }
+    }
+
     public class BelegPosition
     {
         public BelegPosition(Beleg parent)
         {
             Parent = parent;
+            if (parent != null) Erfassungsart = parent.Erfassungsart;
         }
 
         public Beleg Parent { get; internal set; }
@@ -75,6 +83,40 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RahmenvertragPosHandleLoad { get; set; }
         public Stuecklistentyp Stuecklistentyp { get; set; }
         public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
+        /// <summary>Elements removed from the bill of materials since the last save.</summary>
+        public BelegStuecklisteCollection StuecklisteDeleted { get; set; } = new BelegStuecklisteCollection();
+        public BelegPositionDataServiceTransfer DataServiceTransfer { get; } = new BelegPositionDataServiceTransfer();
+        public ZubehoerAktualisieren VKZubehoerAktualisieren { get; set; }
+        public int VKZubehoerHandle { get; set; }
+        public short VKZubehoerZuordnung { get; set; }
+        public string VKZubehoerartikelZu { get; set; } = string.Empty;
+        public int VKUrsprungsHandleLoad { get; set; }
+        public int BezugZuPosition { get; set; }
+        public short EinzelpreisNks { get; set; } = 2;
+        public bool HatFolgeVorgangspos { get; set; }
+        public decimal Rabatt { get; set; }
+        public int RahmenvertragsHandle { get; set; }
+        /// <summary>Position of the line in its document (1-based); 0 when it is not in one.</summary>
+        public int Reihenfolge => Parent == null ? 0 : Parent.Positionen.IndexOf(this) + 1;
+
+        /// <summary>Appends a bill-of-materials element for the article with the base quantity and returns it.</summary>
+        public BelegStueckliste InitializeStuecklistenelement(string artikelnummer, int auspraegungsHandle, decimal mengeBasis)
+        {
+            var element = new BelegStueckliste { Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle };
+            Stueckliste.Add(element);
+            return element;
+        }
+
+        public void RefreshStatusmengen() { }
+
+        /// <summary>Books the whole quantity on the one stock place.</summary>
+        public void SetLagerplatz(int platzHandle, string kurzbezeichnung)
+            => Lagerplatz = new LagerPositionCollection { new LagerPosition { PlatzHandle = platzHandle, Kurzbezeichnung = kurzbezeichnung, Menge = Menge, MengeBasis = MengeBasis } };
+
+        public bool get_IstPositionstypWirkung(PositionstypWirkung wirkung)
+            => wirkung == PositionstypWirkung.Artikel ? Positionstyp == Positionstyp.Artikel : Positionstyp == Positionstyp.Textinformation;
+
+        public void RefreshMenge() => RefreshMenge(true);
         public LagerPositionCollection Lagerplatz { get; set; }
         public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
         public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
@@ -82,15 +124,20 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
 
-        /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).</summary>
-        public void SetArtikel(string artikelnummer, int auspraegungsHandle)
+        /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).
+        /// False (with an error on the document) when the article does not exist.</summary>
+        public bool SetArtikel(string artikelnummer, int auspraegungsHandle)
         {
             Artikelnummer = artikelnummer;
             AuspraegungsHandle = auspraegungsHandle;
             var man = Parent?.Mandant;
-            if (man == null) return;
+            if (man == null) return true;
             var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + (artikelnummer ?? string.Empty).Replace("'", "''") + "'";
-            if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0) return;
+            if (man.MainDevice.Lookup.RowCount("*", "ELBELORArtikel", where) == 0)
+            {
+                Parent.Errors.AppendError(25020, "Artikel '" + artikelnummer + "' nicht gefunden.");
+                return false;
+            }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
             Artikelgruppe = man.MainDevice.Lookup.GetString("Artikelgruppe", "ELBELORArtikel", where);
             if (!string.IsNullOrEmpty(Artikelgruppe) && man.MainDevice.Lookup.RowCount("*", "ELBELORArtikelgruppen", "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'") > 0)
@@ -101,6 +148,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             }
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
+            return true;
         }
 
         /// <summary>Units, conversion factors and decimals of the position's article (ELBELORArtikel).</summary>
@@ -177,6 +225,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void RefreshMittlererEKPreis() { }
 
         public object get_UserDefinedProperty(string name) => UserProperties[name]?.Value;
+        /// <summary>UserDefinedProperty(name) (VB): the value of a user field of the position.</summary>
+        public UserPropertyAccessor UserDefinedProperty => new UserPropertyAccessor(UserProperties);
 
         public void SetUserDefinedProperty(string name, object value) => set_UserProperty(name, value);
 
@@ -209,6 +259,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short ChargenPflicht { get; set; }
         public string Entnahmeverfahren { get; set; } = string.Empty;
         public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
+        public string Kostenstelle { get; set; } = string.Empty;
+        public string Kostentraeger { get; set; } = string.Empty;
         public bool HatChargenPflicht { get; set; }
         public bool HatLagerplatzzuordnung { get; set; }
         public bool HatSeriennummernPflicht { get; set; }

@@ -1,4 +1,6 @@
-// Stand-in for the Renlarex host type Renlarex.OfficeLine.Wawi.Tools.LagerHelper: lookups on storage bins.
+// Stand-in for the Renlarex host: stock helpers (Renlarex.OfficeLine.Wawi.Tools.LagerHelper; 011 names it so, 188 imports both
+// Wawi.Tools and Wawi.LagerEngine).
+using System;
 using Renlarex.OfficeLine.Engine;
 
 namespace Renlarex.OfficeLine.Wawi.Tools

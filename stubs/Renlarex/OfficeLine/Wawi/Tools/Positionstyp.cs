@@ -6,13 +6,19 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = 1,
         Artikelposition = Artikel,
         Textinformation = 2,
+<<<<<<< HEAD
         ArtikelText = Textinformation,
+=======
+        Text = Textinformation,
+        Zusatztext = Textinformation,
+>>>>>>> main
         Kommentar = 3,
         Dienstleistung = 4,
         Artikelkalkulation = 5,
         Reserviert = 6,
         TauschAustauschposition = 7,
         LagerpositionBiotechnologie = 8,
+<<<<<<< HEAD
         // further kinds the conditions code (066) names
         Normalartikel = Artikel,
         Stkl = 9,
@@ -25,5 +31,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         KommentarLangtext = 16,
         Zwischensumme = 17,
         Gruppensumme = 18
+=======
+        // names of the document control (048)
+        Normal = Artikel,
+        Freitext = 9,
+        Lohn = 10
+>>>>>>> main
     }
 }

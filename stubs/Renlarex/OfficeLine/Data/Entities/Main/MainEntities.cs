@@ -26,9 +26,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Mandant", "Stapelkennung");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
+            USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
+            VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
+        public EntityTable<VariantenAnzeigeTexteItem> VariantenAnzeigeTexte { get; }
         public ArtikelStuecklisteRepository ArtikelStueckliste { get; }
         public EntityTable<IVBelegeItem> IVBelege { get; }
         public IVBelegePositionenRepository IVBelegePositionen { get; }
@@ -46,5 +49,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
+        public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
     }
 }
