@@ -85,7 +85,6 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.VKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
-<<<<<<< HEAD
                 case L.PrintVKInitTables:
                 case L.PrintVKBelegKopf:
                 case L.PrintVKArtikelpos:
@@ -99,7 +98,6 @@ namespace RenlarexHost
                         InfodruckDatum = DateTime.Today,
                         CurrentTableItemIndex = args.TryGetValue("CurrentTableItemIndex", out var ti) ? int.Parse(ti, CultureInfo.InvariantCulture) : 0
                     };
-=======
                 // the document-control (Belegsteuerung) events: QuellBelID=<source document>
                 case L.Vorgang_nach_Übernehmen:
                 case L.Angebot_nach_Übernehmen:
@@ -140,7 +138,6 @@ namespace RenlarexHost
                 case L.PelriroUebergabeVk:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
->>>>>>> main
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

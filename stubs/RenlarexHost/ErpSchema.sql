@@ -2580,9 +2580,10 @@ GO
 CREATE PROCEDURE spSysTan @Mandant smallint, @Table varchar(255), @Increment int, @Tan int OUTPUT
 AS
 BEGIN
-    UPDATE USysTan SET Wert = Wert + @Increment WHERE Name = @Table AND Mandant = @Mandant
-    IF (@@ROWCOUNT = 0) INSERT INTO USysTan (Name, Mandant, Wert) VALUES (@Table, @Mandant, @Increment)
-    SET @Tan = (SELECT Wert FROM USysTan WHERE Name = @Table AND Mandant = @Mandant)
+    IF NOT EXISTS (SELECT 1 FROM USysTan WHERE Mandant = @Mandant AND Name = @Table)
+        INSERT INTO USysTan (Name, Mandant, Wert) VALUES (@Table, @Mandant, 0)
+    UPDATE USysTan SET Wert = Wert + @Increment WHERE Mandant = @Mandant AND Name = @Table
+    SELECT @Tan = Wert FROM USysTan WHERE Mandant = @Mandant AND Name = @Table
 END
 GO
 -- 066 (conditions): the user-defined fields the conditions add to customers, document types, documents and positions

@@ -16,6 +16,8 @@ namespace SqlServerStandIn
             c.CreateFunction("SYSDATETIME", () => DateTime.Now.ToString(DateFormat, CultureInfo.InvariantCulture));
             c.CreateFunction("GETUTCDATE", () => DateTime.UtcNow.ToString(DateFormat, CultureInfo.InvariantCulture));
             c.CreateFunction("NEWID", () => Guid.NewGuid().ToString().ToUpperInvariant());
+            // CHARINDEX(find, text): 1-based position of find in text (case-insensitive as SQL Server's default collation), 0 when absent
+            c.CreateFunction("CHARINDEX", (object f, object t) => IsNull(f) || IsNull(t) ? null : (object)(Convert.ToString(t, CultureInfo.InvariantCulture).IndexOf(Convert.ToString(f, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase) + 1), true);
             c.CreateFunction("LEN", (object a) => IsNull(a) ? null : (object)Convert.ToString(a, CultureInfo.InvariantCulture).TrimEnd(' ').Length, true);
             c.CreateFunction("DATEADD", (string part, long n, object date) => IsNull(date) ? null : Format(DateAdd(part, n, ToDate(date))), true);
             c.CreateFunction("DATEDIFF", (string part, object a, object b) => IsNull(a) || IsNull(b) ? null : (object)DateDiff(part, ToDate(a), ToDate(b)), true);

@@ -138,8 +138,6 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>Host module licences (tokens such as "LagerErweitert"): the stand-in host is licensed for its base
         /// modules only, so no token is active.</summary>
         public bool IsLicenseTokenActive(string token) => false;
-        public KontenManager KontenManager => new KontenManager(this);
-        public FestkontenManager FestkontenManager => new FestkontenManager(this);
         public WawiMethods WawiMethods => new WawiMethods(this);
         public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();

@@ -52,12 +52,7 @@ namespace Renlarex.Core.Data
         public object GetChild(string name) => _children.TryGetValue(name, out var c) ? c : null;
         public T GetChild<T>(string name) where T : class => GetChild(name) as T;
         public void SetChild(object child, string name) => _children[name] = child;
-<<<<<<< HEAD
-        public T GetChild<T>(string name) => GetChild(name) is T c ? c : default(T);
-        public void SetChild<T>(T child, string name) => _children[name] = child;
-=======
         public void SetChild<T>(T child, string name) => _children[name] = child;
         public void RemoveChild(string name) => _children.Remove(name);
->>>>>>> main
     }
 }

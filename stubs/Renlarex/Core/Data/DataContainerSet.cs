@@ -7,11 +7,7 @@ namespace Renlarex.Core.Data
     {
     }
 
-<<<<<<< HEAD
-    /// <summary>A typed child table: containers of one kind.</summary>
-=======
     /// <summary>A child table of typed containers.</summary>
->>>>>>> main
     public class DataContainerSet<T> : List<T> where T : DataContainer
     {
     }

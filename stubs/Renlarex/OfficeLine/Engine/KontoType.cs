@@ -6,12 +6,8 @@ namespace Renlarex.OfficeLine.Engine
         Sachkonto = 0,
         Konto = 1,
         Kostenstelle = 2,
-<<<<<<< HEAD
-        Kostentraeger = 3
-=======
         Kostentraeger = 3,
         /// <summary>The ledger accounts of financial accounting (Sachkonten).</summary>
         Finanzrechnung = Sachkonto
->>>>>>> main
     }
 }

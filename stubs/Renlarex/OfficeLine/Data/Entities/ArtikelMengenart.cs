@@ -8,13 +8,6 @@ namespace Renlarex.OfficeLine.Data.Entities
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
         Lagermengenart = 3,
-<<<<<<< HEAD
-        // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
-        Basis = Basismengenart,
-        Handel = Handelsmengenart,
-        Handelsmenge = Handelsmengenart,
-        Verpackung = Verpackungsmengenart
-=======
         // names used by the price entry (057) and trade kits (048); Alle: a price valid for every kind
         Basismenge = Basismengenart,
         Handelsmenge = Handelsmengenart,
@@ -24,7 +17,10 @@ namespace Renlarex.OfficeLine.Data.Entities
         Artikelmengeart_Unbekannt = Alle,
         Artikelmengeart_Basiseinheit = Basismengenart,
         Artikelmengeart_Handelseinheit = Handelsmengenart,
-        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart
->>>>>>> main
+        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart,
+        // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
+        Basis = Basismengenart,
+        Handel = Handelsmengenart,
+        Verpackung = Verpackungsmengenart
     }
 }

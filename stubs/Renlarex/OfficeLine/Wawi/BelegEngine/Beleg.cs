@@ -265,16 +265,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
-<<<<<<< HEAD
-                // the document's user-defined fields (USER_* columns)
-                for (int i = 0; i < r.FieldCount; i++)
-                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
-                        SetUserProperty(r.GetName(i), r.IsDBNull(i) ? null : r.GetValue(i));
-=======
                 for (int i = 0; i < r.FieldCount; i++)
                     if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
                         UserProperty[r.GetName(i)] = r.IsDBNull(i) ? null : r.GetValue(i);
->>>>>>> main
             }
             Hauptvorgang = new BelegVorgangItem { Mandant = Mandant.Id, BelID = Handle, VorID = VorgangsHandle };
             Vorgaenge.Clear();
@@ -330,13 +323,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return Errors.NumberOfErrors == 0;
         }
 
-<<<<<<< HEAD
-        public void Calculate(bool calcPos = true)
-=======
         public void Calculate(bool mitPositionen, bool mitZuschlaegen) => Calculate(mitPositionen);
 
-        public void Calculate(bool mitPositionen = true)
->>>>>>> main
+        public void Calculate(bool calcPos = true)
         {
             if (calcPos) foreach (var p in Positionen) p.Calculate();
             Bruttobetrag = Positionen.Sum(p => p.Gesamtpreis);
@@ -610,27 +599,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal BruttobetragEW => Fremdwaehrungskurs == 0m ? Bruttobetrag : Math.Round(Bruttobetrag / Fremdwaehrungskurs, 2);
         /// <summary>Amount after the document discounts.</summary>
         public decimal Nettobetrag => Bruttobetrag - Rabattbetrag1 - Rabattbetrag2 - Rabattbetrag3;
-        /// <summary>Saved positions removed from the document (deleted on save).</summary>
-        public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public string Rabatttext2 { get; set; } = string.Empty;
         public string Rabatttext3 { get; set; } = string.Empty;
         public string Referenznummer { get; set; } = string.Empty;
         public string Referenzzeichen { get; set; } = string.Empty;
         public BelegSteuerCollection Steuern { get; set; } = new BelegSteuerCollection();
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
-<<<<<<< HEAD
-
-        /// <summary>Sets a user-defined field of the document (added when the document has none of that name).</summary>
-        public void SetUserProperty(string name, object value)
-        {
-            var f = UserProperties[name];
-            if (f == null) UserProperties.Add(f = new UserDefinedField(name, name, 0, false, null, true, null));
-            f.Value = value;
-        }
-=======
         /// <summary>UserProperty(name) (VB): the value of a user field of the document.</summary>
         public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
->>>>>>> main
         public string VKAbladestelle { get; set; } = string.Empty;
         public decimal VKGewicht { get; set; }
         public decimal VKGewichtDifferenzbeleg { get; set; }

@@ -139,13 +139,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 return false;
             }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
-            Artikelgruppe = man.MainDevice.Lookup.GetString("Artikelgruppe", "ELBELORArtikel", where);
-            if (!string.IsNullOrEmpty(Artikelgruppe) && man.MainDevice.Lookup.RowCount("*", "ELBELORArtikelgruppen", "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'") > 0)
-            {
-                var g = "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'";
-                Vaterartikelgruppe = man.MainDevice.Lookup.GetString("VaterArtikelgruppe", "ELBELORArtikelgruppen", g);
-                Hauptartikelgruppe = man.MainDevice.Lookup.GetString("Hauptartikelgruppe", "ELBELORArtikelgruppen", g);
-            }
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
             return true;
@@ -156,6 +149,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         {
             var man = Parent?.Mandant;
             if (man == null || string.IsNullOrEmpty(Artikelnummer)) return;
+            var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + Artikelnummer.Replace("'", "''") + "'";
+            Artikelgruppe = man.MainDevice.Lookup.GetString("Artikelgruppe", "ELBELORArtikel", where);
+            if (!string.IsNullOrEmpty(Artikelgruppe) && man.MainDevice.Lookup.RowCount("*", "ELBELORArtikelgruppen", "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'") > 0)
+            {
+                var g = "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'";
+                Vaterartikelgruppe = man.MainDevice.Lookup.GetString("VaterArtikelgruppe", "ELBELORArtikelgruppen", g);
+                Hauptartikelgruppe = man.MainDevice.Lookup.GetString("Hauptartikelgruppe", "ELBELORArtikelgruppen", g);
+            }
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {
                 cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
@@ -208,12 +209,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Gross profit: total price less the average purchase price of the base quantity.</summary>
         public void CalculateRoherloes() => VKRoherloes = Gesamtpreis - Math.Round(VKMittlererEKPreis * MengeBasis, 2);
 
-        public decimal Rabatt { get; set; }
         public decimal RabattBetrag { get; set; }
         public bool VKIstRabattfaehig { get; set; } = true;
         public decimal VKMittlererEKPreis { get; set; }
-        public string Kostenstelle { get; set; } = string.Empty;
-        public string Kostentraeger { get; set; } = string.Empty;
         /// <summary>Net total in the document's currency.</summary>
         public decimal GesamtpreisIntern => Gesamtpreis;
         /// <summary>Article group of the position's article, its parent group and main group (ELBELORArtikelgruppen).</summary>

@@ -8,14 +8,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VK = Verkauf,
         EK = Einkauf,
         Bestellung = Einkauf,
-<<<<<<< HEAD
         ErfBelegVK = Verkauf,
-=======
         KHKVK = Verkauf,
         KHKEK = Einkauf,
         // Framework-contract confirmations (036) are documents of the sales/purchase tables.
         RahmenauftragsbestaetigungVK = Verkauf,
         RahmenauftragsbestaetigungEK = Einkauf,
->>>>>>> main
     }
 }

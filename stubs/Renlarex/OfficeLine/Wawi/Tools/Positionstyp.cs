@@ -6,36 +6,29 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = 1,
         Artikelposition = Artikel,
         Textinformation = 2,
-<<<<<<< HEAD
         ArtikelText = Textinformation,
-=======
         Text = Textinformation,
         Zusatztext = Textinformation,
->>>>>>> main
         Kommentar = 3,
         Dienstleistung = 4,
         Artikelkalkulation = 5,
         Reserviert = 6,
         TauschAustauschposition = 7,
         LagerpositionBiotechnologie = 8,
-<<<<<<< HEAD
-        // further kinds the conditions code (066) names
-        Normalartikel = Artikel,
-        Stkl = 9,
-        Serviceartikel = 10,
-        KonditionsArtikel = 11,
-        VerkaufspreisTeamPositionen = 12,
-        TeilfakturaAnzahlung = 13,
-        Freitext = 14,
-        Instruktion = 15,
-        KommentarLangtext = 16,
-        Zwischensumme = 17,
-        Gruppensumme = 18
-=======
         // names of the document control (048)
         Normal = Artikel,
         Freitext = 9,
-        Lohn = 10
->>>>>>> main
+        Lohn = 10,
+        // further kinds the conditions code (066) names
+        Normalartikel = Artikel,
+        Stkl = 11,
+        Serviceartikel = 12,
+        KonditionsArtikel = 13,
+        VerkaufspreisTeamPositionen = 14,
+        TeilfakturaAnzahlung = 15,
+        Instruktion = 16,
+        KommentarLangtext = 17,
+        Zwischensumme = 18,
+        Gruppensumme = 19
     }
 }
