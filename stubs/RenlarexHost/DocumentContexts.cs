@@ -39,7 +39,14 @@ namespace RenlarexHost
                 // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO
                 // stand-in), the document and the position
                 var mode = name.Substring(5, 2);
-                var print = new GarritixContextEngine(man, id);
+                // the document print context (GarritixContextBelegdruck): ConnectionID=<n> (default 1) InfodruckHandle=<n> CurrentTableItemIndex=<n>
+                var print = new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
+                {
+                    ConnectionID = args.TryGetValue("ConnectionID", out var cid) ? int.Parse(cid, CultureInfo.InvariantCulture) : 1,
+                    InfodruckHandle = args.TryGetValue("InfodruckHandle", out var ih) ? int.Parse(ih, CultureInfo.InvariantCulture) : 0,
+                    InfodruckDatum = DateTime.Today,
+                    CurrentTableItemIndex = args.TryGetValue("CurrentTableItemIndex", out var ti) ? int.Parse(ti, CultureInfo.InvariantCulture) : 0
+                };
                 if (args.TryGetValue("PrintDataBase", out var file))
                 {
                     var engine = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("DAO.DBEngine", false)).FirstOrDefault(t => t != null)
@@ -85,19 +92,6 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.VKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
-                case L.PrintVKInitTables:
-                case L.PrintVKBelegKopf:
-                case L.PrintVKArtikelpos:
-                case L.PrintVKTextPos:
-                case L.PrintVKUpdateTables:
-                    // the print run: ConnectionID=<n> (default 1) InfodruckHandle=<n> CurrentTableItemIndex=<n>
-                    return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
-                    {
-                        ConnectionID = args.TryGetValue("ConnectionID", out var cid) ? int.Parse(cid, CultureInfo.InvariantCulture) : 1,
-                        InfodruckHandle = args.TryGetValue("InfodruckHandle", out var ih) ? int.Parse(ih, CultureInfo.InvariantCulture) : 0,
-                        InfodruckDatum = DateTime.Today,
-                        CurrentTableItemIndex = args.TryGetValue("CurrentTableItemIndex", out var ti) ? int.Parse(ti, CultureInfo.InvariantCulture) : 0
-                    };
                 // the document-control (Belegsteuerung) events: QuellBelID=<source document>
                 case L.Vorgang_nach_Übernehmen:
                 case L.Angebot_nach_Übernehmen:
