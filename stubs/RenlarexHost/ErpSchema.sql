@@ -2599,3 +2599,106 @@ ALTER TABLE ELBELORRahmenvertrag ADD MengeBasisAbgerufen decimal(21,8) NULL
 GO
 ALTER TABLE ELBELORRahmenvertrag ADD USER_Bezugsberechtigung smallint NULL
 GO
+-- 066 068 145 (conditions): price/discount lists and prices, booking matrix, tax table, the counter procedure spSysTan, revenue
+-- sign of document types (accounts and the accounting journal: see the 135/127 block)
+CREATE TABLE ELBELORPreislisten (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    USER_KonditionUnterdruecken smallint NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORRabattlisten (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORVKPreise (
+    Mandant smallint NOT NULL,
+    Preisliste int NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL DEFAULT 0,
+    AbMenge decimal(19,6) NOT NULL DEFAULT 0,
+    Einzelpreis decimal(19,6) NOT NULL,
+    Wkz varchar(3) NULL,
+    GueltigAb datetime NULL,
+    GueltigBis datetime NULL
+)
+GO
+CREATE TABLE ELBELORVKRabatte (
+    Mandant smallint NOT NULL,
+    Rabattliste int NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AbMenge decimal(19,6) NOT NULL DEFAULT 0,
+    Rabattsatz decimal(19,6) NOT NULL
+)
+GO
+CREATE TABLE ELBELORBuchungsmatrix (
+    Mandant smallint NULL,
+    SollKto varchar(255) NULL,
+    SollArt varchar(255) NULL,
+    HabenKto varchar(255) NULL,
+    HabenArt varchar(255) NULL,
+    OpEingabe smallint NULL,
+    OpVzt smallint NULL,
+    Saldovortrag smallint NULL,
+    Summenvortrag smallint NULL,
+    Steuerauswahl smallint NULL,
+    Steuervorschlag varchar(255) NULL,
+    Anlagenbuchungen int NULL,
+    Beschreibung varchar(255) NULL,
+    Benutzermeldung int NULL,
+    Buchungstext varchar(255) NULL
+)
+GO
+CREATE TABLE ELBELORSteuertabelle (
+    Land varchar(255) NOT NULL,
+    Steuercode smallint NOT NULL,
+    Steuersatz decimal(19,6) NULL
+)
+GO
+ALTER TABLE ELBELORVKBelegarten ADD StatistikUmsatzWirkung smallint NULL
+GO
+CREATE PROCEDURE spSysTan @Mandant smallint, @Table varchar(255), @Increment int, @Tan int OUTPUT
+AS
+BEGIN
+    IF NOT EXISTS (SELECT 1 FROM USysTan WHERE Mandant = @Mandant AND Name = @Table)
+        INSERT INTO USysTan (Name, Mandant, Wert) VALUES (@Table, @Mandant, 0)
+    UPDATE USysTan SET Wert = Wert + @Increment WHERE Mandant = @Mandant AND Name = @Table
+    SELECT @Tan = Wert FROM USysTan WHERE Mandant = @Mandant AND Name = @Table
+END
+GO
+-- 066 (conditions): the user-defined fields the conditions add to customers, document types, documents and positions
+ALTER TABLE ELBELORKontokorrent ADD USER_Konditionsliste varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_IstStaffelKonditionenAuto smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Konditionsliste varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_IstPreisbasisLiefertermin smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_IstStaffelKonditionenAuto smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_KondBasisWirksamBetrag decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondEinzelPreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondOriginalPreis decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondOriginalPreisManuell smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KondOriginalRabatt decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionUnterdruecken smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenBetrag decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenBetragNichtWirksam decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenSatz decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenSatzNichtWirksam decimal(19,6) NULL
+GO

@@ -150,6 +150,7 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>Host module licences (tokens such as "LagerErweitert"): the stand-in host is licensed for its base
         /// modules only, so no token is active.</summary>
         public bool IsLicenseTokenActive(string token) => false;
+        public WawiMethods WawiMethods => new WawiMethods(this);
         public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
         /// <summary>The company's data set as the host names it: "database;company" (database = the SQLite file's name without extension).</summary>

@@ -27,6 +27,9 @@ namespace Renlarex.OfficeLine.Data.Entities
         Artikelmengeart_Unbekannt = Alle,
         Artikelmengeart_Basiseinheit = Basismengenart,
         Artikelmengeart_Handelseinheit = Handelsmengenart,
-        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart
+        Artikelmengeart_Verpackungseinheit = Verpackungsmengenart,
+        // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
+        Basis = Basismengenart,
+        Handel = Handelsmengenart
     }
 }

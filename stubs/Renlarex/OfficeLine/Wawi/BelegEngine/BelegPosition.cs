@@ -125,16 +125,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
         public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
         // read by the EDIFACT tools (013)
-        public string Artikelgruppe { get; set; } = string.Empty;
-        public string Hauptartikelgruppe { get; set; } = string.Empty;
         public short Artikeltyp { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
         public decimal Gesamteigenmasse { get; set; }
-        public decimal GesamtpreisIntern => Gesamtpreis;
         public decimal GesamtpreisInternBrutto { get; set; }
         public decimal HandelsmengeBerechnung { get; set; }
         public string HandelsmengeDimensionen { get; set; } = string.Empty;
-        public decimal RabattBetrag => Math.Round(Gesamtpreis * Rabatt / 100m, 2);
         public int Steuerperiode { get; set; }
         public decimal VKEinzelgewicht { get; set; }
         public decimal VKGesamtgewicht => VKEinzelgewicht * Menge;
@@ -182,6 +178,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         {
             var man = Parent?.Mandant;
             if (man == null || string.IsNullOrEmpty(Artikelnummer)) return;
+            var where = "Mandant = " + man.Id + " AND Artikelnummer = '" + Artikelnummer.Replace("'", "''") + "'";
+            Artikelgruppe = man.MainDevice.Lookup.GetString("Artikelgruppe", "ELBELORArtikel", where);
+            if (!string.IsNullOrEmpty(Artikelgruppe) && man.MainDevice.Lookup.RowCount("*", "ELBELORArtikelgruppen", "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'") > 0)
+            {
+                var g = "Mandant = " + man.Id + " AND Artikelgruppe = '" + Artikelgruppe.Replace("'", "''") + "'";
+                Vaterartikelgruppe = man.MainDevice.Lookup.GetString("VaterArtikelgruppe", "ELBELORArtikelgruppen", g);
+                Hauptartikelgruppe = man.MainDevice.Lookup.GetString("Hauptartikelgruppe", "ELBELORArtikelgruppen", g);
+            }
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {
                 cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
@@ -225,7 +229,24 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Menge of the position's quantity kind for a base quantity.</summary>
         public decimal get_MengeMitMengenart(decimal mengeBasis, short nks) => Math.Round(mengeBasis / Faktor(), nks);
 
-        public void Calculate() => Gesamtpreis = Math.Round(Menge * Einzelpreis, 2);
+        public void Calculate()
+        {
+            RabattBetrag = Math.Round(Menge * Einzelpreis * Rabatt / 100m, 2);
+            Gesamtpreis = Math.Round(Menge * Einzelpreis, 2) - RabattBetrag;
+        }
+
+        /// <summary>Gross profit: total price less the average purchase price of the base quantity.</summary>
+        public void CalculateRoherloes() => VKRoherloes = Gesamtpreis - Math.Round(VKMittlererEKPreis * MengeBasis, 2);
+
+        public decimal RabattBetrag { get; set; }
+        public bool VKIstRabattfaehig { get; set; } = true;
+        public decimal VKMittlererEKPreis { get; set; }
+        /// <summary>Net total in the document's currency.</summary>
+        public decimal GesamtpreisIntern => Gesamtpreis;
+        /// <summary>Article group of the position's article, its parent group and main group (ELBELORArtikelgruppen).</summary>
+        public string Artikelgruppe { get; set; }
+        public string Vaterartikelgruppe { get; set; }
+        public string Hauptartikelgruppe { get; set; }
 
         public void RefreshArtikelpreis() { }
         public void RefreshMittlererEKPreis() { }

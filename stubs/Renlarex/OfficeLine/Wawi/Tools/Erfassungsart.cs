@@ -9,6 +9,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         EK = Einkauf,
         Bestellung = Einkauf,
         eaLieferscheinVK = Verkauf,
+        ErfBelegVK = Verkauf,
         KHKVK = Verkauf,
         KHKEK = Einkauf,
         // Framework-contract confirmations (036) are documents of the sales/purchase tables.

@@ -6,6 +6,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = 1,
         Artikelposition = Artikel,
         Textinformation = 2,
+        ArtikelText = Textinformation,
         Text = Textinformation,
         Zusatztext = Textinformation,
         Kommentar = 3,
@@ -17,6 +18,17 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the document control (048)
         Normal = Artikel,
         Freitext = 9,
-        Lohn = 10
+        Lohn = 10,
+        // further kinds the conditions code (066) names
+        Normalartikel = Artikel,
+        Stkl = 11,
+        Serviceartikel = 12,
+        KonditionsArtikel = 13,
+        VerkaufspreisTeamPositionen = 14,
+        TeilfakturaAnzahlung = 15,
+        Instruktion = 16,
+        KommentarLangtext = 17,
+        Zwischensumme = 18,
+        Gruppensumme = 19
     }
 }
