@@ -9,6 +9,7 @@ using Renlarex.OfficeLine.Data.Entities.Main;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Standort;
 using belnetor.Shared.Data;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Integration.Pps
 {

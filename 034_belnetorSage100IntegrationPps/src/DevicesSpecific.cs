@@ -16,7 +16,8 @@ namespace belnetor.Sage100.Integration.Pps
 		/// </summary>
 		NotDefined			  = 0,
 		KorrekturBuchung = 1,
-        Retrograd = 2
+        Retrograd = 2,
+        Auto = 3
     }
 
 	public static class GruppenKennzeichen

@@ -10,9 +10,8 @@ namespace belnetor.Sage100.Integration.Pps
 	using Renlarex.OfficeLine.Data;
     using Renlarex.OfficeLine.Data.Entities.Main;
 	using Logging;
-	using EinkaufConstants = Renlarex.OfficeLine.Wawi.Tools.EinkaufConstants;
 	using belnetor.Sage100.Integration.Data;
-	using Pps.Kapazitaetsplanung;
+	using Renlarex.OfficeLine.Pps.Kapazitaetsplanung;
 
 	public static class FertigungsAuftragProvider
 	{

@@ -1,6 +1,5 @@
 namespace belnetor.Sage100.Integration.Pps
 {
-	using Definitions;
 	using Logging;
 	using Renlarex.Core.Tools;
 	using Renlarex.OfficeLine.Engine;
@@ -16,7 +15,7 @@ namespace belnetor.Sage100.Integration.Pps
 	/// partly overridden by the extension parameters; later changes to the mandant properties are
 	/// not picked up.
 	/// </summary>
-	public class GesamtFmConfig
+	public partial class GesamtFmConfig
 	{
 		public RueckmeldungEngine.Rueckmeldung.MaterialEntnahmeArten MaterialEntnahmeArt { get; set; }
 		public RueckmeldungEngine.Rueckmeldung.MaterialZugangArten MaterialZugangArt { get; set; }

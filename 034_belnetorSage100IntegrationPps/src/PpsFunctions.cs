@@ -1,6 +1,7 @@
 namespace belnetor.Sage100.Integration.Pps
 {
 	using Renlarex.OfficeLine.Data;
+	using Renlarex.OfficeLine.Engine;
 	using Logging;
 	using belnetor.Sage100.Integration.Data;
 

@@ -1,9 +1,9 @@
 namespace belnetor.Sage100.Integration.Pps
 {
 	using belnetor.Shared.Data;
-	using Core.Tools;
+	using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
+	using Renlarex.Core.Tools;
 	using belnetor.Shared.FromSage;
-	using Shared;
 	using Renlarex.OfficeLine.Data.Entities.Main;
 	using Renlarex.OfficeLine.Engine;
 	using Renlarex.OfficeLine.Pps.Fertigungsauftrag;

@@ -19,6 +19,8 @@ using belnetor.Sage100.Integration.Pps.Properties;
 using Microsoft.CSharp.RuntimeBinder;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.Core.Tools;
+using belnetor.Shared.Data.Data;
+using Mathematic = Renlarex.OfficeLine.Shared.Mathematic;
 
 namespace belnetor.Sage100.Integration.Pps;
 
@@ -168,7 +170,7 @@ public static class RueckmeldungProvider
 		LagerPosition lagerPosition = menge.ToLagerPosition();
 		// The quantity is recalculated from the base quantity into the article's stock unit, so
 		// Menge and MengeGut below are in stock units.
-		lagerPosition.Menge = new MengenCalculator(artikel).GetMenge(lagerPosition.MengeBasis, ArtikelMengenart.Lagereinheit, optimizeOLECall: false);
+		lagerPosition.Menge = new MengenCalculator(artikel).GetMenge(lagerPosition.MengeBasis, ArtikelMengenart.Lagereinheit);
 		// Empty batch and serial collections are set so the engine never sees null lists.
 		if (lagerPosition.ChargenCollection == null)
 		{
@@ -965,7 +967,7 @@ public static class RueckmeldungProvider
 					if (decimal.Compare(dauer, 0m) > 0 && genericReader.GetDBBoolean("IstPausenAbzug"))
 					{
 						// PauseGet returns minutes, which are turned into seconds here.
-						dauer -= Renlarex.OfficeLine.Pps.RueckmeldungEngine.Tools.PauseGet(man, genericReader.GetString("Mitarbeiternummer"), genericReader.GetString("Arbeitsplatznummer"), genericReader.GetDateTime("DatumZeitStart"), genericReader.GetDateTime("datumzeitende")) * 60m;
+						dauer -= Renlarex.OfficeLine.Pps.RueckmeldungEngine.Tools.PauseGet(man, genericReader.GetString("Mitarbeiternummer"), genericReader.GetString("Arbeitsplatznummer"), genericReader.GetDateTime("DatumZeitStart"), genericReader.GetDateTime("datumzeitende"), 2) * 60m;
 					}
 					if (decimal.Compare(dauer, 0m) < 0)
 					{

@@ -1,13 +1,11 @@
 namespace belnetor.Sage100.Integration.Pps
 {
-	using Core.Tools;
+	using Renlarex.Core.Tools;
 	using Data;
-	using Definitions;
 	using Logging;
 	using Renlarex.OfficeLine.Engine;
 	using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 	using Renlarex.OfficeLine.Shared.Customizing;
-	using Shared;
 	using belnetor.Shared.Data;
 	
 	

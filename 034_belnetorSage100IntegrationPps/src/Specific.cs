@@ -147,5 +147,6 @@ namespace belnetor.Sage100.Integration.Pps
         Fertigmeldung = 1,
         Beenden = 2,
         FertigmeldungUndBeenden = 3,
+        Bestand = 4,
     }
 }

@@ -1249,6 +1249,12 @@ Public Class GesamtRueckmeldung
         AnteiligMaterialZeitGemaessFertigungsmenge = 0
         IstGleichSollBeiNichtVorhandenerRueckmeldung = 1
         RestZuSoll = 2
+        ' the names another engine version gives the booking kinds (034 GesamtFm/RueckmeldungProvider)
+        Material = 3
+        Fertigmeldung = 4
+        Beides = 5
+        NurZeit = 6
+        Hauptmenge = 7
     End Enum
 
 End Class

@@ -31,12 +31,16 @@ Partial Public Class Rueckmeldung
     Public Enum MaterialEntnahmeArten As Short
         AutomatischMitArbeitsgang = -1
         ManuellOderGesamtfertigmeldung = 0
+        Manuell = 0
     End Enum
 
     Public Enum MaterialZugangArten As Short
         BeiRueckmeldungAufLetzenArbeitsgang = 1
         BeiGesamtRueckmeldung = 2
         BeiFertigmeldung = 3
+        ' the names another engine version gives the receipt kinds (034)
+        Lagerfertig = 4
+        EDIT = 5
     End Enum
 
 #End Region

@@ -2386,3 +2386,25 @@ GO
 ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
 GO
 ALTER TABLE USysSecurityUser ADD Description varchar(255) NULL
+GO
+-- 034 belnetor.Sage100.Integration.Pps (production orders, feedback, resource lists): resource list positions, customer articles
+CREATE TABLE ELBELORPpsRessourcenPositionen (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    Variante varchar(255) NOT NULL,
+    AuspraegungIDKopf int NOT NULL,
+    Position smallint NOT NULL,
+    RessourceTyp varchar(255) NULL,
+    RessourceNummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Menge decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position)
+)
+GO
+CREATE TABLE ELBELORArtikelKunden (
+    Mandant smallint NOT NULL,
+    Kunde varchar(255) NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    PRIMARY KEY (Mandant, Kunde, Artikelnummer, AuspraegungID)
+)

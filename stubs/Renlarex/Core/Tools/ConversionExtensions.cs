@@ -11,6 +11,7 @@ namespace Renlarex.Core.Tools
         public static short ToInt16(this string value) => ConversionHelper.ToInt16(value);
         public static bool ToBoolean(this string value) => ConversionHelper.ToBoolean(value);
         public static decimal ToDecimal(this string value) => ConversionHelper.ToDecimal(value);
+        public static decimal ToDecimal(this object value) => ConversionHelper.ToDecimal(value);
         public static System.DateTime ToDateTime(this string value) => ConversionHelper.ToDateTime(value);
     }
 }

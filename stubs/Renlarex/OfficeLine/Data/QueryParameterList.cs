@@ -20,6 +20,8 @@ namespace Renlarex.OfficeLine.Data
             AddClauseParameter(column, value);
         }
 
+        public void AddClauseParameter(ClauseParameter clause) => AddClauseParameter(clause.FieldName, clause.Value, clause.ComparisonType);
+
         internal static string Operator(ClauseParameterComparisonType c) =>
             c == ClauseParameterComparisonType.NotEquals ? "<>" : c == ClauseParameterComparisonType.GreaterThan ? ">" : c == ClauseParameterComparisonType.LessThan ? "<" : "=";
 

@@ -15,7 +15,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             ArbeitsgangPositionsHandle = r.GetInt32("BelAGPosID");
             BelegHandle = r.GetInt32("BelID");
             BelegPositionsHandle = r.GetInt32("BelPosID");
-            RessourceTypAG = r.GetInt16("RessourceTypAG");
+            RessourceTypAG = (Renlarex.OfficeLine.Pps.Kapazitaetsplanung.Konstanten.RessourcenListeTypKapazitaetsstellenArten)r.GetInt16("RessourceTypAG");
             RessourceNummerAG = r.GetString("RessourceNummerAg");
             Leistungsgrad = r.GetDecimal("Leistungsgrad");
         }
@@ -24,7 +24,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }
         /// <summary>1 machine (work place), 2 person (Konstanten.RessourcenListeTypKapazitaetsstellenArten).</summary>
-        public short RessourceTypAG { get; set; }
+        public Renlarex.OfficeLine.Pps.Kapazitaetsplanung.Konstanten.RessourcenListeTypKapazitaetsstellenArten RessourceTypAG { get; set; }
         public string RessourceNummerAG { get; set; } = string.Empty;
         public decimal Leistungsgrad { get; set; }
         /// <summary>The capacity bookings of the resource; capacity planning does not book any in the stand-in.</summary>

@@ -43,6 +43,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public bool LossgroessenBeachten { get; set; }
         public string GeaendertVon { get; set; } = string.Empty;
         public DateTime GeaendertAm { get; set; }
+        public short Belegjahr { get; set; }
+        /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
+        public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
+        public ParameterBag GarritixProperties { get; } = new ParameterBag();
 
         public void Initialize()
         {
@@ -122,6 +126,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 IstMenge = r.GetDecimal("Istmenge");
                 IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
                 IstBeendet = r.GetDBBoolean("IstBeendet");
+                Belegjahr = ConversionHelper.ToInt16(r["Belegjahr"]);
+                UserDefinedFields.Clear();
+                for (int i = 0; i < r.FieldCount; i++)
+                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        UserDefinedFields.Add(new UserDefinedField(r.GetName(i), r.GetName(i), 0, false, null, true, null) { Value = r.IsDBNull(i) ? null : r.GetValue(i) });
             }
             using (var r = conn.ExecuteReader("SELECT * FROM ELBELORPpsFaBelegePositionen WHERE Mandant = " + _mandant.Id + " AND BelID = " + belegHandle + " ORDER BY Position, BelPosID"))
                 while (r.Read()) Positionen.Add(new BelegPosition(r));
@@ -155,5 +164,85 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             if (belegHandle == BelegHandle) IstBeendet = true;
             return true;
         }
-    }
+    
+        /// <summary>Recalculates the target quantities of the positions from the order's production quantity
+        /// (quantity per unit × Fertigungsmenge, once-only quantities as they are).</summary>
+        public void Recalc(bool mitUnterbaugruppen)
+        {
+            foreach (var p in Positionen)
+                p.Sollmenge = p.IstEinmalmenge != 0 ? p.Menge : p.Menge * Fertigungsmenge;
+            if (mitUnterbaugruppen) foreach (var b in Belege) b.Recalc(false);
+        }
+
+        /// <summary>Schedules the order: without a capacity plan the end date is the start date.</summary>
+        public void Terminieren()
+        {
+            if (SollStarttermin == default(DateTime)) SollStarttermin = DateTime.Today;
+            if (SollEndtermin < SollStarttermin) SollEndtermin = SollStarttermin;
+        }
+
+        /// <summary>Writes the head (quantities, dates, texts) and the positions' target quantities back.</summary>
+        public bool Save(bool mitUnterbaugruppen)
+        {
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET Sollmenge = @soll, Fertigungmenge = @fert, Istmenge = @ist, Sollstarttermin = @start, Sollendtermin = @ende, "
+                + "Artikelnummer = @art, Variante = @var, AuspraegungID = @aus, PlatzID = @platz, Bezeichnung1 = @bez1, Bezeichnung2 = @bez2, Matchcode = @mc WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("soll", typeof(decimal), Sollmenge);
+            cmd.AppendInParameter("fert", typeof(decimal), Fertigungsmenge);
+            cmd.AppendInParameter("ist", typeof(decimal), IstMenge);
+            cmd.AppendInParameter("start", typeof(DateTime), SollStarttermin);
+            cmd.AppendInParameter("ende", typeof(DateTime), SollEndtermin);
+            cmd.AppendInParameter("art", typeof(string), Artikelnummer);
+            cmd.AppendInParameter("var", typeof(string), Variante);
+            cmd.AppendInParameter("aus", typeof(int), AuspraegungsHandle);
+            cmd.AppendInParameter("platz", typeof(int), PlatzHandle);
+            cmd.AppendInParameter("bez1", typeof(string), Bezeichnung1);
+            cmd.AppendInParameter("bez2", typeof(string), Bezeichnung2);
+            cmd.AppendInParameter("mc", typeof(string), Matchcode);
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            if (cmd.ExecuteNonQuery() == 0)
+            {
+                Errors.AppendError(5100, "Fertigungsauftrag " + BelegHandle + " ist nicht vorhanden.");
+                return false;
+            }
+            foreach (var p in Positionen)
+            {
+                var pc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelegePositionen SET Sollmenge = @soll WHERE Mandant = @man AND BelPosID = @pos");
+                pc.AppendInParameter("soll", typeof(decimal), p.Sollmenge);
+                pc.AppendInParameter("man", typeof(short), _mandant.Id);
+                pc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
+                pc.ExecuteNonQuery();
+            }
+            if (mitUnterbaugruppen) foreach (var b in Belege) b.Save(false);
+            return true;
+        }
+
+        /// <summary>Loads the order into capacity planning (IstEingelastet, date of loading).</summary>
+        public bool Einlasten(bool mitUnterbaugruppen)
+        {
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET IstEingelastet = -1, IstEinlastungTermin = @t WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("t", typeof(DateTime), DateTime.Now);
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            cmd.ExecuteNonQuery();
+            if (mitUnterbaugruppen) foreach (var b in Belege) b.Einlasten(false);
+            return true;
+        }
+
+        /// <summary>Reopens an ended order (IstBeendet off, IstReaktiviert on).</summary>
+        public bool Reaktivieren(bool mitUnterbaugruppen, bool mitTransaktion, bool silent)
+        {
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET IstBeendet = 0, IstReaktiviert = -1, Istendtermin = NULL WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            if (cmd.ExecuteNonQuery() == 0)
+            {
+                Errors.AppendError(5100, "Fertigungsauftrag " + BelegHandle + " ist nicht vorhanden.");
+                return false;
+            }
+            IstBeendet = false;
+            if (mitUnterbaugruppen) foreach (var b in Belege) b.Reaktivieren(false, mitTransaktion, silent);
+            return true;
+        }
+}
 }

@@ -33,6 +33,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             StueckzeitText = r.GetString("Stueckzeittext");
             FremdfertigerKonto = r.GetString("Fremdfertiger");
             Leistungsgrad = r.GetDecimal("Leistungsgrad");
+            Schwundart = r.GetString("Schwundart");
+            Schwund = r.GetDecimal("Schwund");
         }
 
         public int BelegHandle { get; set; }
@@ -59,6 +61,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal Leistungsgrad { get; set; }
         public bool IstAktiv { get; set; } = true;
         public List<ArbeitsgangPosition> ArbeitsgangPositionen { get; } = new List<ArbeitsgangPosition>();
+        public Renlarex.OfficeLine.Shared.ParameterBag GARRITIXProperties { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
+        /// <summary>Loss kind ("%" for a rate) and loss of the position.</summary>
+        public string Schwundart { get; set; } = string.Empty;
+        public decimal Schwund { get; set; }
 
         internal void LoadArbeitsgaenge(Mandant mandant)
         {

@@ -10,7 +10,10 @@ namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung
         {
             // the values of ELBELORPpsFaBelegeAGPositionen.RessourceTypAG (1: work place, as the collective feedback selects)
             Masch = 1,
-            Pers = 2
+            Pers = 2,
+            // the names of another host version for the same values
+            Arbeitsplatz = 1,
+            Mitarbeiter = 2
         }
     }
 }

@@ -6,6 +6,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
     {
         None = 0,
         Kundenauftragposition = 1,
-        FertigungsauftragPosition = 2
+        FertigungsauftragPosition = 2,
+        Einkauf = 3
     }
 }

@@ -16,5 +16,7 @@ namespace Renlarex.OfficeLine.Wawi.Utilities
 
         public static decimal RoundLagerbestand(decimal menge, short nachkommastellen, Rundungsmodus modus)
             => Mathematic.Round(menge, nachkommastellen, (short)modus);
+
+        public static decimal RoundLagerbestand(decimal menge, short nachkommastellen) => RoundLagerbestand(menge, nachkommastellen, Rundungsmodus.Kaufmaennisch);
     }
 }

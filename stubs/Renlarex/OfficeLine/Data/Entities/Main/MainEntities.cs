@@ -27,6 +27,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
+            PpsFaBelege = new EntityTable<PpsFaBelegeItem>(device, "ELBELORPpsFaBelege", "BelID", "Mandant");
+            PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
+            PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
+            PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
         }
 
         public GenericDevice Adapter { get; }
@@ -48,5 +52,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
         public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
+        public EntityTable<PpsFaBelegeItem> PpsFaBelege { get; }
+        public EntityTable<PpsFaBelegePositionenItem> PpsFaBelegePositionen { get; }
+        public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
+        public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
     }
 }

@@ -1,0 +1,18 @@
+// Stand-in for the Renlarex host: the resource-list tables of MainEntities (PpsRessourcenkopf, PpsRessourcenPositionen),
+// whose GetList answers the host's typed sets.
+using System.Collections.Generic;
+
+namespace Renlarex.OfficeLine.Data.Entities.Main
+{
+    public class PpsRessourcenTable<TItem, TSet> : EntityTable<TItem> where TItem : class, new() where TSet : List<TItem>, new()
+    {
+        public PpsRessourcenTable(GenericDevice device, string table, params string[] keyColumns) : base(device, table, keyColumns) { }
+
+        public new TSet GetList(QueryParameterList clause)
+        {
+            var set = new TSet();
+            set.AddRange(base.GetList(clause));
+            return set;
+        }
+    }
+}
