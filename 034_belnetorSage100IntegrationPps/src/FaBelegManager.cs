@@ -144,6 +144,7 @@ namespace belnetor.Sage100.Integration.Pps
                 var fa = GetFaBeleg(man, belId);
 
                 var gesamtFm = CreateGesamtFm(man, mitUnterbaugruppen, mitFertigungsauftragBeenden);
+                gesamtFm.Prepare(fa, menge, fa.ArtikelItem(man), fa.ArtikelVariant(man));
 
                 TraceLog.LogVerbose($"Methode '{MethodBase.GetCurrentMethod().Name}': Gesamtfertigmeldung mit {gesamtFm.Rueckmeldungen.Count} Rückmeldungen erstellt.");
                 return gesamtFm;

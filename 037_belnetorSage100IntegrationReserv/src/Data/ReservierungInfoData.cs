@@ -14,7 +14,7 @@ using belnetor.Shared.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Reservierung.Items;
 using belnetor.Sage100.Integration.Reservierung.Helper;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 
 namespace belnetor.Sage100.Integration.Reservierung.Data
 {

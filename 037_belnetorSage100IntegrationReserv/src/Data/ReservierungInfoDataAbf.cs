@@ -3,7 +3,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
     using System;
     using belnetor.Sage100.Integration.Data;
     using belnetor.Sage100.Integration.Lager;
-    using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+    using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
     using belnetor.Sage100.Integration.Reservierung.Items;
     using belnetor.Shared;
     using belnetor.Shared.Data;

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Helper;
 using belnetor.Sage100.Integration.Reservierung.Items;
 using belnetor.Shared;
@@ -16,6 +16,7 @@ using belnetor.Sage100.Integration.Data;
 using Renlarex.Core.Tools;
 
 namespace belnetor.Sage100.Integration.Reservierung.Data;
+using Reservierung = belnetor.Sage100.Integration.Reservierung.Items.Reservierung;
 
 public static class ReservierungInfoDataPps
 {

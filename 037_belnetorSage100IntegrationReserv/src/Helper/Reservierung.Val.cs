@@ -20,7 +20,7 @@ using belnetor.Shared.Data.Data;
 using belnetor.Shared.FromSage;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Reservierung.Data;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Items;
 using belnetor.Sage100.Integration.Lager;
 

@@ -1,5 +1,5 @@
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Data;

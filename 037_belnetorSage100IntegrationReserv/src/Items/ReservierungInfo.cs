@@ -3,7 +3,7 @@ using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using System;
 using System.Collections.Generic;    
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 
 namespace belnetor.Sage100.Integration.Reservierung.Items;
 

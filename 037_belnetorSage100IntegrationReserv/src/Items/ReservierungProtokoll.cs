@@ -1,4 +1,4 @@
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;

@@ -1,5 +1,5 @@
 using belnetor.Sage100.Integration.Telrirel;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
