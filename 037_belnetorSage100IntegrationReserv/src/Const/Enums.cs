@@ -51,7 +51,10 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			/// 2 means no stock effect of its own, but reservations are carried over from the
 			/// reference document.
 			/// </summary>
-			KeineAberUebernahmeAusRefBeleg = 2
+			KeineAberUebernahmeAusRefBeleg = 2,
+			// the names the data classes use for the stock effects
+			Bestandsreduzierung = Negativ,
+			Bestandserhöhung = Positiv
 		}
 
         public enum SecurityApps : int
