@@ -35,6 +35,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             Leistungsgrad = r.GetDecimal("Leistungsgrad");
             Schwundart = r.GetString("Schwundart");
             Schwund = r.GetDecimal("Schwund");
+            Dimensionstext = r.GetString("Dimensionstext");
         }
 
         public int BelegHandle { get; set; }
@@ -65,6 +66,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>Loss kind ("%" for a rate) and loss of the position.</summary>
         public string Schwundart { get; set; } = string.Empty;
         public decimal Schwund { get; set; }
+        public string Dimensionstext { get; set; } = string.Empty;
 
         internal void LoadArbeitsgaenge(Mandant mandant)
         {
