@@ -2702,3 +2702,24 @@ ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenSatz decimal(19,6) NUL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD USER_KonditionenSatzNichtWirksam decimal(19,6) NULL
 GO
+-- 034 belnetor.Sage100.Integration.Pps (production orders, feedback, resource lists): resource list positions, customer articles
+CREATE TABLE ELBELORPpsRessourcenPositionen (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    Variante varchar(255) NOT NULL,
+    AuspraegungIDKopf int NOT NULL,
+    Position smallint NOT NULL,
+    RessourceTyp varchar(255) NULL,
+    RessourceNummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Menge decimal(21,8) NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position)
+)
+GO
+CREATE TABLE ELBELORArtikelKunden (
+    Mandant smallint NOT NULL,
+    Kunde varchar(255) NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    PRIMARY KEY (Mandant, Kunde, Artikelnummer, AuspraegungID)
+)

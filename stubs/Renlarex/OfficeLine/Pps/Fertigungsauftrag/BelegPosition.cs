@@ -33,6 +33,9 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             StueckzeitText = r.GetString("Stueckzeittext");
             FremdfertigerKonto = r.GetString("Fremdfertiger");
             Leistungsgrad = r.GetDecimal("Leistungsgrad");
+            Schwundart = r.GetString("Schwundart");
+            Schwund = r.GetDecimal("Schwund");
+            Dimensionstext = r.GetString("Dimensionstext");
         }
 
         public int BelegHandle { get; set; }
@@ -59,6 +62,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal Leistungsgrad { get; set; }
         public bool IstAktiv { get; set; } = true;
         public List<ArbeitsgangPosition> ArbeitsgangPositionen { get; } = new List<ArbeitsgangPosition>();
+        public Renlarex.OfficeLine.Shared.ParameterBag GARRITIXProperties { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
+        /// <summary>Loss kind ("%" for a rate) and loss of the position.</summary>
+        public string Schwundart { get; set; } = string.Empty;
+        public decimal Schwund { get; set; }
+        public string Dimensionstext { get; set; } = string.Empty;
 
         internal void LoadArbeitsgaenge(Mandant mandant)
         {

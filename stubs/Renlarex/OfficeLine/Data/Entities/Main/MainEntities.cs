@@ -29,6 +29,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
             MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
+            PpsFaBelege = new EntityTable<PpsFaBelegeItem>(device, "ELBELORPpsFaBelege", "BelID", "Mandant");
+            PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
+            PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
+            PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
         }
 
         public GenericDevice Adapter { get; }
@@ -52,5 +56,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
         public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
         public EntityTable<MandantenPeriodenItem> MandantenPerioden { get; }
+        public EntityTable<PpsFaBelegeItem> PpsFaBelege { get; }
+        public EntityTable<PpsFaBelegePositionenItem> PpsFaBelegePositionen { get; }
+        public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
+        public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
     }
 }
