@@ -21,6 +21,7 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Basic;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
+using BelegData = belnetor.Sage100.Wawi.KonsiLager.Data.BelegData;
 
 namespace belnetor.Sage100.Wawi.KonsiLager.GarritixHandler
 {
@@ -479,8 +480,8 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GarritixHandler
                 }
                 else
                 {
-                    noBatchProcessing = !pos.HatChargenPflicht();
-                    noSerialProcessing = !pos.HatSeriennummernPflicht();
+                    noBatchProcessing = !pos.HatChargenPflicht;
+                    noSerialProcessing = !pos.HatSeriennummernPflicht;
                     artikel = pos.ArtikelItem(Mandant);
                     variante = pos.ArtikelVariant(Mandant);
                 }

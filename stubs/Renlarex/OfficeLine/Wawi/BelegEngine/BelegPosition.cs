@@ -75,6 +75,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool HatLagerfuehrung { get; set; } = true;
         public decimal GleichgewichtsstatistikGeliefert { get; set; }
         public int VorgangspositionsHandle { get; set; }
+        public int VorgangspositionsHandleNew => VorgangspositionsHandle;
         public BelegVorgangspositionsReferenzCollection VorgangspositionsReferenzen { get; set; } = new BelegVorgangspositionsReferenzCollection();
         public bool HatMehrereVorgangspositionsReferenzen => VorgangspositionsReferenzen != null && VorgangspositionsReferenzen.Count > 1;
         public BelegPositionVerursacherCollection VerursacherCollection { get; set; }

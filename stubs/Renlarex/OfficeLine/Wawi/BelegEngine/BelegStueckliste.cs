@@ -38,6 +38,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Entnahmeverfahren { get; set; } = string.Empty;
         public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
         public int HandleReferenz { get; set; }
+        public int HandleNew => Handle;
+        public int VorgangspositionStuecklisteHandleNeu => VorgangspositionStuecklisteHandle;
         public bool HatChargenPflicht { get; set; }
         public bool HatLagerfuehrung { get; set; }
         public bool HatLagerplatzzuordnung { get; set; }

@@ -18,7 +18,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public DateTime ApplikationsDatum { get; }
         public int PlatzHandle { get; set; }
 
-        public string Kurzbezeichnung => _man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
+        private string _kurzbezeichnung;
+        public string Kurzbezeichnung { get => _kurzbezeichnung ?? KurzbezeichnungGelesen; set => _kurzbezeichnung = value; }
+        private string KurzbezeichnungGelesen => _man.MainDevice.Lookup.GetString("Kurzbezeichnung", "ELBELORLagerplaetze", "Mandant = " + _man.Id + " AND PlatzID = " + PlatzHandle);
 
         public string Artikelnummer { get; private set; }
         public int AuspraegungsHandle { get; private set; }

@@ -41,6 +41,10 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public string Bewegungsart { get; set; }
         public int BuchungsHandle { get; set; }
         public string Referenz { get; set; }
+        public string MeldungsText { get; set; }
+        public short Status { get; set; }
+        public string Zugangskennung { get; set; }
+        public int BestandsHandle { get; set; }
         public string Memo { get; set; }
         public DateTime Bewegungsdatum { get; set; }
         public string Artikelnummer { get; set; }

@@ -8,6 +8,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VK = Verkauf,
         EK = Einkauf,
         Bestellung = Einkauf,
+        Einkaufsbeleg = Einkauf,
+        /// <summary>Invoice capture (a sales invoice run).</summary>
+        Rechnung = 4200,
         KHKVK = Verkauf,
         KHKEK = Einkauf,
         // Framework-contract confirmations (036) are documents of the sales/purchase tables.

@@ -8,6 +8,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Handelstückliste = 1,
         Handel = Handelstückliste,
         Makrostückliste = 2,
+        /// <summary>A resolving bill of material: the stock moves on its component lines.</summary>
+        Auflösend = Makrostückliste,
+        /// <summary>A production bill of material with its own component lines.</summary>
+        Stueckliste = 3,
         Handelsstueckliste = Handelstückliste,
         OptionalZwangsweise = 4,
         StRzGeliefert = 5,

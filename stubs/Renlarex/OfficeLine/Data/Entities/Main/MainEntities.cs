@@ -28,6 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
+            Lagerplatzbuchungen = new EntityTable<LagerplatzbuchungenItem>(device, "ELBELORLagerplatzbuchungen", "BuchungsID", "Mandant");
             MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
         }
 
@@ -52,5 +53,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
         public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
         public EntityTable<MandantenPeriodenItem> MandantenPerioden { get; }
+        public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
     }
 }
