@@ -225,7 +225,7 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GARRITIX
                     }
                     catch (Exception ex)
                     {
-                        LogException(ex);
+                        ex.LogException();
                         // The exception goes into the document's errors, so the caller can show it
                         // even though false is the only return value.
                         beleg.Errors.AppendException(ex);

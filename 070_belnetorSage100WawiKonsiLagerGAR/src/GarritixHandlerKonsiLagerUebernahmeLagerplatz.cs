@@ -56,7 +56,7 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GARRITIX
             {
                 // Exceptions are only logged. The document gets no error entry and the process
                 // goes on.
-                LogException(ex);
+                ex.LogException();
             }
         }
 
@@ -70,7 +70,7 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GARRITIX
             }
             catch (Exception ex)
             {
-                LogException(ex);
+                ex.LogException();
             }
         }
     }

@@ -11,7 +11,8 @@ namespace Renlarex.OfficeLine.Shared
         Information = 0,
         Warning = 1,
         Error = 2,
-        Failure = 3
+        Failure = 3,
+        ApplicationStateSeverityCritical = Failure
     }
 
     public class ApplicationStateInfoItem

@@ -17,7 +17,6 @@ using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
-    public enum BelegSpeicherstatus { Neu = 0, Gespeichert = 1, Geparkt = 2 }
 
     public enum Belegherkunft { Erfassung = 0, Transformation = 1, Import = 2 }
 
