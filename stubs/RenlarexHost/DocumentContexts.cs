@@ -71,6 +71,8 @@ namespace RenlarexHost
                 case L.POS_NEU_EK_Zeile:
                 case L.VKBelegPositionLoadForTransform:
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
+                case L.VkBelegPositionSetArtikel:
+                case L.EkBelegPositionSetArtikel:
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
