@@ -28,6 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
+            Lagerplatzbuchungen = new EntityTable<LagerplatzbuchungenItem>(device, "ELBELORLagerplatzbuchungen", "BuchungsID", "Mandant");
             MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
             PpsFaBelege = new EntityTable<PpsFaBelegeItem>(device, "ELBELORPpsFaBelege", "BelID", "Mandant");
             PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
@@ -60,5 +61,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<PpsFaBelegePositionenItem> PpsFaBelegePositionen { get; }
         public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
+        public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
     }
 }
