@@ -72,7 +72,7 @@ Public Class BasicFunctions
                 If neueLagerPosition.PlatzHandle = 0 Then
                     neueLagerPosition.Kurzbezeichnung = "*"
                 Else
-                    neueLagerPosition.Kurzbezeichnung = LagerHelper.GetLagerkennung(man, neueLagerPosition.PlatzHandle)
+                    neueLagerPosition.Kurzbezeichnung = Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, neueLagerPosition.PlatzHandle)
                 End If
                 bp.Lagerplatz.Add(neueLagerPosition, neueLagerPosition.Kurzbezeichnung)
             Next
@@ -111,7 +111,7 @@ Public Class BasicFunctions
 
             If Not String.IsNullOrWhiteSpace(beleg.Versand) Then
                 Try
-                    versand = belnetor.OfficeLine.Integration.VersandartenDataProvider.LoadVersandart(man, beleg.Versand)
+                    versand = VersandartenDataProvider.LoadVersandart(man, beleg.Versand)
                 Catch ex As Exception
 
                 End Try

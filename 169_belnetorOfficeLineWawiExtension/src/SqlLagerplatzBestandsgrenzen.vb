@@ -2,7 +2,6 @@ Imports System.Text
 Imports Renlarex.Core.Tools
 
 Imports belnetor.Shared.Data.Data
-Imports belnetor.Sage100.Integration.Data
 
 Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Data

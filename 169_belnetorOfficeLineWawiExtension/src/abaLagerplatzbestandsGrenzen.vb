@@ -95,7 +95,7 @@ Public Class abaLagerplatzbestandsGrenzen
 		' A key already in this collection throws OfficeLineException. Items merged before
 		' that one stay added. Clones are added, so the source collection keeps its own
 		' objects.
-		For Each item In items
+		For Each item As abaLagerplatzbestandsGrenze In items
 			If MyBase.Contains(item.CollectionKey) Then
 				Throw New OfficeLineException(String.Format("Element mit Schlüssel '{0}' bereits in der Auflistung enthalten.", item.CollectionKey))
 			Else

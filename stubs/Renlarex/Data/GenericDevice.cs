@@ -80,6 +80,9 @@ namespace Renlarex.OfficeLine.Data
         public string UserName { get; }
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
+        /// <summary>The real connection and its open transaction, as the device of another host version names them (169).</summary>
+        public IDbConnection RealConnection => ConnectionAdoNet.RealConnection;
+        public IDbTransaction RealTransaction => ConnectionAdoNet.RealTransaction;
         public GenericLookup Lookup => GenericConnection.Lookup;
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public string ConnectionSettings => GenericConnection.ConnectionSettings;

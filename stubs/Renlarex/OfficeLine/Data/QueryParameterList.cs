@@ -21,7 +21,7 @@ namespace Renlarex.OfficeLine.Data
         }
 
         internal static string Operator(ClauseParameterComparisonType c) =>
-            c == ClauseParameterComparisonType.NotEquals ? "<>" : c == ClauseParameterComparisonType.GreaterThan ? ">" : c == ClauseParameterComparisonType.LessThan ? "<" : "=";
+            c == ClauseParameterComparisonType.NotEquals ? "<>" : c == ClauseParameterComparisonType.GreaterThan ? ">" : c == ClauseParameterComparisonType.LessThan ? "<" : c == ClauseParameterComparisonType.LesserOrEqualTo ? "<=" : c == ClauseParameterComparisonType.GreaterOrEqualTo ? ">=" : "=";
 
         /// <summary>"col1 = @p0 AND col2 = @p1 …", with the values appended to <paramref name="cmd"/>.</summary>
         internal string ToWhere(IGenericCommand cmd, string tableAlias)

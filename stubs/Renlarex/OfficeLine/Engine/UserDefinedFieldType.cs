@@ -9,6 +9,12 @@ namespace Renlarex.OfficeLine.Engine
         Number = 4,
         Price = 5,
         Dates = 8,
-        Text = 10
+        Text = 10,
+        // names of the SQL builders (169): type of the parameter a user field is sent as
+        Bit = Flag,
+        Byte = 2,
+        Integer = Number,
+        Numeric = Price,
+        DateTime = Dates
     }
 }

@@ -10,6 +10,7 @@ namespace Renlarex.OfficeLine.Engine
         Lager = LagerMengeneinheit,
         LagerMengenart = LagerMengeneinheit,
         Bestand = LagerMengeneinheit,
+        Lagerbestandsmenge = LagerMengeneinheit,
         VerpackungsMengeneinheit = 2,
         VK = VerpackungsMengeneinheit,
         VerpackungsMengeneinheitVK = 3,

@@ -242,5 +242,29 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int Preisquotient { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal VKRoherloes { get; set; }
+        // members used by the Wawi extension (169) when it copies order positions into a document
+        /// <summary>The process position this position writes to (new handle after transform).</summary>
+        public int VorgangspositionsHandleNew { get; set; }
+        /// <summary>Copies the data of <paramref name="quelle"/> into this position (parent, handle and key stay).</summary>
+        public void CopyData(BelegPosition quelle)
+        {
+            foreach (var p in typeof(BelegPosition).GetProperties())
+                if (p.CanWrite && p.GetSetMethod() != null && p.GetIndexParameters().Length == 0 && p.Name != nameof(Parent) && p.Name != nameof(Handle))
+                    p.SetValue(this, p.GetValue(quelle));
+        }
+        public void SetVorgangPositionHandle(int handle) => VorgangspositionsHandle = handle;
+        public void SetVorgangPositionHandleNew(int handle) => VorgangspositionsHandleNew = handle;
+        /// <summary>Links this position to process position <paramref name="handle"/> with its whole quantity.</summary>
+        public void SetVorgangspositionsReferenz(int handle)
+        {
+            VorgangspositionsHandle = handle;
+            VorgangspositionsReferenzen.Add(new BelegVorgangspositionsReferenz { ReferenzEbene1 = handle, Menge = Menge, MengeBasis = MengeBasis });
+        }
+        /// <summary>The tax period of the position: the document's; the stand-in keeps no tax periods.</summary>
+        public void SetSteuerperiode() { }
+        /// <summary>The tax code the position had before any change.</summary>
+        public short GetOriginalSteuercode() => SteuercodeOld != 0 ? SteuercodeOld : Steuercode;
+        /// <summary>The tax code of a parts-list position: the stand-in keeps the position's own.</summary>
+        public void SetOriginalSteuercodeStueckliste(BelegStuecklisteCollection stueckliste) { }
     }
 }

@@ -13,6 +13,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Adds the position keeping its handle.</summary>
         public void AddWithoutNewHandle(BelegPosition position) => Add(position);
         public void Remove(int index) => RemoveAt(index);
+        /// <summary>Adds the position and returns it.</summary>
+        public new BelegPosition Add(BelegPosition position) { base.Add(position); return position; }
 
         /// <summary>Positions removed from the document; a saved position removed here is deleted on save.</summary>
         public List<BelegPosition> DeleteCollection { get; } = new List<BelegPosition>();

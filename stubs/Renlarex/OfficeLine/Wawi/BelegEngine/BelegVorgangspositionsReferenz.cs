@@ -6,9 +6,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     {
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
+        public int ReferenzEbene1 { get; set; }
         public int ReferenzEbene2 { get; set; }
         public int ReferenzEbene3 { get; set; }
         public int ReferenzEbene4 { get; set; }
         public int ReferenzEbene5 { get; set; }
+        public int GleichgewichtsStatistikReferenz { get; set; }
     }
 }

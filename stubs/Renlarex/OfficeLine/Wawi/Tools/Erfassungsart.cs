@@ -13,5 +13,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // Framework-contract confirmations (036) are documents of the sales/purchase tables.
         RahmenauftragsbestaetigungVK = Verkauf,
         RahmenauftragsbestaetigungEK = Einkauf,
+        // names of the Wawi extension (169): incoming = purchase, outgoing = sales, none
+        Eink = Einkauf,
+        Ausg = Verkauf,
+        Keine = 0,
     }
 }

@@ -1,0 +1,9 @@
+// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Engine.ArtikelVariantenTextType: which text of a variant is asked for.
+namespace Renlarex.OfficeLine.Engine
+{
+    public enum ArtikelVariantenTextType
+    {
+        Kurztext = 0,
+        Langtext = 1
+    }
+}

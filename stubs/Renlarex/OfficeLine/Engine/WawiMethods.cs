@@ -1,0 +1,31 @@
+// Stand-in for the Renlarex host: helper methods of the merchandise management (Renlarex.OfficeLine.Engine.WawiMethods,
+// reached as Mandant.WawiMethods). Document numbers are shown as the document engine shows them (Beleg.BelegnummerFormatiert).
+using System.Globalization;
+using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Data;
+
+namespace Renlarex.OfficeLine.Engine
+{
+    public class WawiMethods
+    {
+        private readonly Mandant _man;
+        private readonly GenericDevice _device;
+        private readonly short _mandantId;
+
+        public WawiMethods(Mandant man) { _man = man; _device = man?.MainDevice; _mandantId = man?.Id ?? 0; }
+
+        /// <summary>Form used by the Wawi extension (169): device, company id and settings.</summary>
+        public WawiMethods(GenericDevice device, short mandantId, PropertyManager properties) { _device = device; _mandantId = mandantId; }
+
+        public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
+
+        /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
+        public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)
+        {
+            var cmd = _device.GenericConnection.CreateSqlStringCommand("SELECT AuspraegungText FROM ELBELORVariantenAnzeigeTexte WHERE Mandant = @man AND AuspraegungID = @id");
+            cmd.AppendInParameter("man", typeof(short), _mandantId);
+            cmd.AppendInParameter("id", typeof(int), auspraegungId);
+            return ConversionHelper.ToString(cmd.ExecuteScalar()) ?? string.Empty;
+        }
+    }
+}
