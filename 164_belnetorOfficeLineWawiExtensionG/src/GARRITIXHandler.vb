@@ -93,9 +93,9 @@ Public Class GARRITIXHandler
                         aBewegungsart = aWawiContext.LagerplatzBuchung.Lagerbewegungsart.Bewegungsart
                     End If
 
-                    ' The entry-type argument is left out, so only the stock area, the period
+                    ' The entry type is given as none, so only the stock area, the period
                     ' and the movement type decide the lock.
-                    If IstGesperrtWawiPeriode(aContext.Mandant, aBewegungsperiode, velveNexBereich.WawiBereichLager, , aBewegungsart) Then
+                    If IstGesperrtWawiPeriode(aContext.Mandant, aBewegungsperiode, velveNexBereich.WawiBereichLager, Erfassungsart.Keine, aBewegungsart) Then
                         aWawiContext.LagerplatzBuchung.Errors.AppendError(ApplicationError.ErrPeriodeGesperrt, My.Resources.Resources.ErrPeriodeGesperrtLager, aBewegungsperiode)
                         Call Renlarex.OfficeLine.Shared.ErrorHelper.RaiseError(ApplicationError.ErrPeriodeGesperrt, My.Resources.Resources.ErrPeriodeGesperrtLager, aBewegungsperiode)
                     End If

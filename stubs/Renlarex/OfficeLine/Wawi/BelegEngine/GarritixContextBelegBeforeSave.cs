@@ -11,5 +11,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public GarritixContextBelegBeforeSave(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg) : base(mandant, listId) { Beleg = beleg; }
 
         public Beleg Beleg { get; }
+        /// <summary>Set by a handler: the host does not save the document.</summary>
+        public bool DoNotSave { get; set; }
     }
 }

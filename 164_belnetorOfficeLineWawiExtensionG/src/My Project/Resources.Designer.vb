@@ -1,0 +1,65 @@
+' The strongly typed resources of the folder (My.Resources) for My Project/Resources.resx: the texts the code names.
+' The folder had the calls but neither the .resx nor this designer file.
+Option Strict On
+Option Explicit On
+
+Namespace My.Resources
+
+    <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Private resourceCulture As Global.System.Globalization.CultureInfo
+
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    resourceMan = New Global.System.Resources.ResourceManager("belnetor.OfficeLine.Wawi.Extension.GARRITIX.Resources", GetType(Resources).Assembly)
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set(ByVal value As Global.System.Globalization.CultureInfo)
+                resourceCulture = value
+            End Set
+        End Property
+
+        ''' <summary>Looks up a localized string similar to Die Periode {0} ist für die Belegart {1} gesperrt..</summary>
+        Friend ReadOnly Property ErrPeriodeGesperrtEKVK() As String
+            Get
+                Return ResourceManager.GetString("ErrPeriodeGesperrtEKVK", resourceCulture)
+            End Get
+        End Property
+
+        ''' <summary>Looks up a localized string similar to Die Periode {0} ist für Lagerbuchungen gesperrt..</summary>
+        Friend ReadOnly Property ErrPeriodeGesperrtLager() As String
+            Get
+                Return ResourceManager.GetString("ErrPeriodeGesperrtLager", resourceCulture)
+            End Get
+        End Property
+
+        ''' <summary>Looks up a localized string similar to Die Periode {0} ist für Rückmeldungen gesperrt..</summary>
+        Friend ReadOnly Property ErrPeriodeGesperrtPPS() As String
+            Get
+                Return ResourceManager.GetString("ErrPeriodeGesperrtPPS", resourceCulture)
+            End Get
+        End Property
+
+        ''' <summary>Looks up a localized string similar to Die Periode kann für das angegebene Datum nicht ermittelt werden..</summary>
+        Friend ReadOnly Property ErrPeriodeInitFailed() As String
+            Get
+                Return ResourceManager.GetString("ErrPeriodeInitFailed", resourceCulture)
+            End Get
+        End Property
+
+    End Module
+
+End Namespace
