@@ -109,6 +109,20 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionCopy(man, id, pos, kopie);
                 case L.Beleg_Prüfen:
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
+                // the Wawi extension's events (164): save, position, transform of an order/delivery note
+                case L.WawiEk:
+                case L.WawiVk:
+                    return new GarritixContextBelegBeforeSave(man, id, beleg);
+                case L.WawiEkPos:
+                case L.WawiVkPos:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.WawiBestellungTransformieren:
+                case L.WawiLieferscheinTransformieren:
+                    var ref0 = new Beleg(man, beleg.Erfassungsart);
+                    return new GarritixContextBelegProxyAfterTransform(beleg, beleg.HandleReferenzbeleg, ref0.Load(beleg.HandleReferenzbeleg) ? ref0 : null);
+                case L.WawiBestellungTransformierenVorgang:
+                case L.WawiLieferscheinTransformierenVorgang:
+                    return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
                 case L.Beleg_Service_Call:
                 case L.Beleg_Service_nach_Call:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc2) ? sc2 : string.Empty);
@@ -136,6 +150,7 @@ namespace RenlarexHost
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)
         {
             if (beleg == null) return;
+            if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
                 Console.WriteLine("save: " + (beleg.Save() ? "done" : "failed " + beleg.Errors.GetDescriptionSummary()));
             Console.WriteLine(Describe(beleg));

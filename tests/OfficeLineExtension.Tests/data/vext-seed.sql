@@ -1,0 +1,14 @@
+-- Seed for the Wawi extension jobs (164/169, VEXT-01..03), on top of tests/Telrirel.Tests/data/telrirel-seed.sql:
+-- period checks by the company's own period table (option 250204305 = 1), period 12/2026 locked for the Wawi.
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250204305, 0, '*', '1')
+GO
+UPDATE ELBELORMandantenPerioden SET USER_IstGesperrtWawi = -1 WHERE Mandant = 1 AND PeriodeGesamt = 2026012
+GO
+-- November 2026, open, for a document outside the locked period (VK BelID 4)
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt, USER_IstGesperrtWawi) VALUES (1, 2026011, 2026, 11, '2026-11-01', '2026-11-30', 0, 0)
+GO
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, Bearbeiter, Liefertermin, WKz, SaveStatus, Interessent, Kommissionierungsfreigabe)
+VALUES (1, 4, 'VVB', 5002, '2026-11-20', 2026, 2026011, 'D100', 1, 'sa', '2026-11-30', 'EUR', 2, 0, 0)
+GO
+INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 4, 1)
+GO
