@@ -12,3 +12,14 @@ VALUES (1, 4, 'VVB', 5002, '2026-11-20', 2026, 2026011, 'D100', 1, 'sa', '2026-1
 GO
 INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 4, 1)
 GO
+-- remaining quantities on transformed documents (VEXT-03): sales order codes that may precede, codes that are filled
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250204301, 0, '*', 'VVB'), (1, 250204302, 0, '*', 'VVL')
+GO
+-- an empty delivery note of the order (VK BelID 5) for the transform
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, Liefertermin, WKz, SaveStatus, Interessent, Kommissionierungsfreigabe)
+VALUES (1, 5, 'VVL', 6002, '2026-12-15', 2026, 2026012, 'D100', 1, 1, 'sa', '2026-12-20', 'EUR', 2, 0, 0)
+GO
+INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 5, 1)
+GO
+UPDATE ELBELORVKVorgaengePositionen SET GGGeliefert = 30 WHERE Mandant = 1 AND VorPosID = 11
+GO
