@@ -23,3 +23,6 @@ INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 5, 1)
 GO
 UPDATE ELBELORVKVorgaengePositionen SET GGGeliefert = 30 WHERE Mandant = 1 AND VorPosID = 11
 GO
+-- a shipping type with its carrier (VEXT-05)
+INSERT INTO abaVersandarten (Mandant, Versandart, Versender, Versendungsart, GruppenTyp) VALUES (1, 'SPED', 'D100', 1, 0)
+GO
