@@ -26,3 +26,6 @@ GO
 -- a shipping type with its carrier (VEXT-05)
 INSERT INTO abaVersandarten (Mandant, Versandart, Versender, Versendungsart, GruppenTyp) VALUES (1, 'SPED', 'D100', 1, 0)
 GO
+-- a stock-place limit of A-100 (VEXT-04)
+INSERT INTO abaLagerplatzBestandsgrenzen (Mandant, Standort, Kommissionierzone, Lagerkennung, PlatzID, Artikelnummer, AuspraegungID, Aktiv, Mindestbestand, MaximalMenge, Gebindefaktor, KommAusVorratAbMenge) VALUES (1, '', '', 'HL', 0, 'A-100', 0, -1, 10, 100, 12, 5)
+GO
