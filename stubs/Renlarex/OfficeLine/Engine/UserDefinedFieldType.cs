@@ -10,6 +10,12 @@ namespace Renlarex.OfficeLine.Engine
         Price = 5,
         Dates = 8,
         Text = 10,
-        String = Text
+        String = Text,
+        // names of the SQL builders (169): type of the parameter a user field is sent as
+        Bit = Flag,
+        Byte = 2,
+        Integer = Number,
+        Numeric = Price,
+        DateTime = Dates
     }
 }

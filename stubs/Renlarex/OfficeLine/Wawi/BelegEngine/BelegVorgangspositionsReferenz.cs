@@ -11,5 +11,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int ReferenzEbene3 { get; set; }
         public int ReferenzEbene4 { get; set; }
         public int ReferenzEbene5 { get; set; }
+        public int GleichgewichtsStatistikReferenz { get; set; }
     }
 }

@@ -29,6 +29,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Instruktion = 16,
         KommentarLangtext = 17,
         Zwischensumme = 18,
-        Gruppensumme = 19
+        Gruppensumme = 19,
+        Stueckliste = Stkl
     }
 }
