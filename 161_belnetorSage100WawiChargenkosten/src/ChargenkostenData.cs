@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using belnetor.Chargenkosten.Entities;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Shared.Data.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
