@@ -55,10 +55,19 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Configuration
             Fertigmeldung = 6,
             Fremdfertigung = 4,
             Kosten = 3,
+            KostenDifferenz = Kosten,
             Material = 2,
             StillStand = 5,
             Verschnitt = 7,
             Werkzeug = 8
+        }
+
+        /// <summary>How a manual batch cost record (Zuordnungsart) is assigned: shared over the batch of the
+        /// production order, or charged against the gross margin of the sales position.</summary>
+        public enum ChargenKostenZuordnungArt : short
+        {
+            Auftragsbezogen = 1,
+            Rohertrag = 2
         }
 
         public enum ChargenBerechnungPreis : short

@@ -4,6 +4,7 @@ using System.Data;
 using System.Linq;
 using System.Text;
 using belnetor.Sage100.Wawi.Chargenkosten.Configuration;
+using static belnetor.Sage100.Wawi.Chargenkosten.Configuration.ChargenkostenEnum;
 using belnetor.Sage100.Wawi.Chargenkosten.Entities;
 using belnetor.Sage100.Wawi.Chargenkosten.Logic;
 using belnetor.Sage100.Wawi.Chargenkosten.Properties;

@@ -7,7 +7,6 @@ using Renlarex.OfficeLine.Wawi;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Wawi.LagerEngine.Entities;
 using belnetor.Shared.Data;
-using belnetor.Shared.Entities;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration;

@@ -20,11 +20,11 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
         private static readonly string InsertStatement = SqlBuilder.GetSqlInsertString(new FaBelegFibu(), Table);
         private static readonly string SelectStatementFaCharge = SqlBuilder.GetSqlSelectString(new FaBelegFibu(),
             Table,
-            by: ClauseFaCharge
+            clause: ClauseFaCharge
             );
         private static readonly string SelectStatement = SqlBuilder.GetSqlSelectString(new FaBelegFibu(),
             Table,
-            by: Clause
+            clause: Clause
             );
         /// <summary>
         /// These columns identify a batch of one production order; together with the cost type they

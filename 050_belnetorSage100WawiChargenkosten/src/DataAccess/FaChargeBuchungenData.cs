@@ -130,7 +130,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
                     "INNER JOIN ELBELORChargen c with (readuncommitted)  ON r.Mandant = c.Mandant AND r.Artikelnummer = c.Artikel and rc.Charge = c.Charge";
             // The variant join is only added when the AuspraegungID column exists in the schema;
             // otherwise batches are matched by article and batch number alone.
-            if (DataSchemaHelper.AuspraegungIdExists(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction()))
+            if (belnetor.Shared.Data.Data.DataSchemaHelper.AuspraegungIdExists(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction()))
                 sql += " and r.AuspraegungID = c.AuspraegungID";
             sql += $" WHERE {Clause}";
             sql += " GROUP BY r.Mandant, r.BelId, r.Artikelnummer, r.AuspraegungID, rc.Charge, isnull(c.USER_Kostenstelle, b.Kostenstelle), isnull(c.USER_Kostentraeger, b.Kostentraeger)";

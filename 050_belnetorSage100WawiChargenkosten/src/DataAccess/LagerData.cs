@@ -92,7 +92,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
                 return artHelpers[key];
             else
             {
-                var art = new ArtikelHelperOL(man, artikel, auspreageungId);
+                var art = new ArtikelHelperOL(man, artikel, auspreageungId, null);
                 artHelpers.Add(key, art);
                 return art;
             }

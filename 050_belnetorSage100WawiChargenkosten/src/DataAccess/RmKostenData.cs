@@ -201,7 +201,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
         /// Sums produced batch quantities of finished-goods feedback for keys shaped
         /// "article::variantId::batch".
         /// </summary>
-        public static decimal GetFertigmeldungenChargenmenge(Mandant man, List<string> artChargenList, DateTime? datumBis)
+        public static decimal GetFertigmeldungenChargenmenge(Mandant man, List<string> artChargenList, DateTime? datumBis = null)
         {
             // A null list becomes empty, so the IN list matches nothing and SUM returns NULL.
             if (artChargenList == null)
@@ -244,7 +244,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
         /// Sums received batch quantities from receipt documents whose type books into stock with
         /// positive effect, for keys shaped "article::variantId::batch".
         /// </summary>
-        public static decimal GetWareneingangsBelegeChargenmenge(Mandant man, List<string> artChargenList, DateTime? lieferterminBis)
+        public static decimal GetWareneingangsBelegeChargenmenge(Mandant man, List<string> artChargenList, DateTime? lieferterminBis = null)
         {
             if (artChargenList == null)
                 artChargenList = new List<string>();

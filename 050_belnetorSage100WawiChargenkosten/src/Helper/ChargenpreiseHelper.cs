@@ -7,8 +7,6 @@ using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.Chargenkosten.Data;
-using belnetor.Sage100.Wawi.Chargenkosten.Data.Tools;
-using belnetor.Sage100.Wawi.Chargenkosten.Data.Views;
 
 namespace belnetor.Sage100.Wawi.Chargenkosten.Helper
 {

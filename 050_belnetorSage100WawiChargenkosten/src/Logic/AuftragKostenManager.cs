@@ -4,7 +4,6 @@ using System.Linq;
 using belnetor.Chargenkosten.Entities;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Struct;
 using belnetor.Sage100.Wawi.Chargenkosten.Configuration;
 using belnetor.Sage100.Wawi.Chargenkosten.Data;
 using belnetor.Sage100.Wawi.Chargenkosten.DataAccess;
@@ -102,8 +101,8 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
         {
             // Fills RootAuftraege with the top orders, going up at most _config.LevelsUp levels
             // from this document.
-            AuftragKostenData.FillRootFas(_man, belId, null, RootAuftraege, _config.LevelsUp, currLevel: 1,
-                kalkOnlyChargenMitBestand: CalcChargenMitBestandOnly);
+            AuftragKostenData.FillRootFas(_man, belId, null, RootAuftraege, _config.LevelsUp, currentLevel: 1,
+                onlyInBestand: CalcChargenMitBestandOnly);
 
             // RootAuftraege is never cleared, so roots from earlier calls are visited again.
             // InitAuftragIntern skips them because they are already loaded.
@@ -118,8 +117,8 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
         /// <param name="kosten"></param>
         public void InitAuftraegeForChargeKosten(ChargenKostenItem kosten)
         {
-            var l = AuftragKostenData.GetRootFas(_man, kosten.Artikel, kosten.AuspraegungId, kosten.Charge,  _config.LevelsUp, currLevel: 1, 
-                kalkOnlyChargenMitBestand: CalcChargenMitBestandOnly);
+            var l = AuftragKostenData.GetRootFas(_man, kosten.Artikel, kosten.AuspraegungId, kosten.Charge,  _config.LevelsUp, currentLevel: 1, 
+                onlyInBestand: CalcChargenMitBestandOnly);
 
             // Each found order is treated as a start document again and resolved up to its root
             // orders.
@@ -154,8 +153,8 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                 TraceLog.LogVerbose(string.Format(Resources.StatusInitializingAuftragKostenTree, belId));
                 Message.DoStatusSet(string.Format(Resources.StatusInitializingAuftragKostenTree, belId));
 
-                var addAuftrag = AuftragKostenData.GetAuftragKosten(_man, belId, auftraegeKostenCached: _auftraegeKostenCache,
-                    chargenkostenCacheProv: _chargenkostenCacheProv, maxLevelDown: _config.LevelsDown,
+                var addAuftrag = AuftragKostenData.GetAuftragKosten(_man, belId, auftraegeCache: _auftraegeKostenCache,
+                    chargenCache: _chargenkostenCacheProv, levelsLoad: _config.LevelsDown,
                     currentLevel: 1);
                 AuftraegeKosten.Add(belId, addAuftrag);
 
@@ -167,7 +166,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
             catch (Exception e)
             {
                 TraceLog.LogException(e);
-                BasicFunctions.LogError(e, Errors);
+                belnetor.OfficeLine.Integration.BasicFunctions.LogError(e, Errors);
             }
             finally
             {
@@ -322,7 +321,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
             catch (Exception e)
             {
                 TraceLog.LogException(e);
-                BasicFunctions.LogError(e, Errors);
+                belnetor.OfficeLine.Integration.BasicFunctions.LogError(e, Errors);
             }
         }
 
@@ -609,7 +608,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                     foreach (var chargenkostenDataItem in chargenkostenDataList.Where(c => c.Betrag.GetValueOrDefault() != 0))
                     {
                         if (chargenkostenDataItem.Zuordnungsart ==
-                            (int)ChargenkostenDataEnum.EnumZuordnungsart.Auftragsbezogen)
+                            (int)ChargenkostenEnum.ChargenKostenZuordnungArt.Auftragsbezogen)
                         {
                             if (mengeCharge != 0)
                             {

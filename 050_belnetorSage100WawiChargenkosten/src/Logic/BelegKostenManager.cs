@@ -273,7 +273,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
             {
                 // Falls back to the new handle while the process line has not yet been saved.
                 var vopHandle = pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew;
-                return BelegData.GetChargen(_man, vopHandle, belartBasis);
+                return DataAccess.BelegData.GetChargen(_man, vopHandle, belartBasis);
             }
         }
 

@@ -9,7 +9,6 @@ using belnetor.Sage100.Wawi.Chargenkosten.DataAccess;
 using belnetor.Sage100.Wawi.Chargenkosten.Entities;
 using belnetor.Sage100.Wawi.Chargenkosten.Helper;
 using belnetor.Sage100.Wawi.Chargenkosten.Properties;
-using belnetor.Shared.Data.Helpers;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
@@ -180,7 +179,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
-                Tools.LogError(ex, Errors);
+                belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors);
             }
             finally
             {
@@ -299,7 +298,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
-                Tools.LogError(ex, Errors);
+                belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors);
             }
             finally
             {
@@ -393,7 +392,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
         /// </summary>
         private LagerJob GetJob()
         {
-            LagerJob job = new LagerJob(_man, BasicFunctions.AppDate, BasicFunctions.ManJahr);
+            LagerJob job = new LagerJob(_man, belnetor.OfficeLine.Integration.BasicFunctions.AppDate, belnetor.OfficeLine.Integration.BasicFunctions.ManJahr);
             job.JobHandleNew = _man.MainDevice.GetTan("ELBELORLagerplatzbuchungenJobs", _man.Id);
             job.Erfassungsdatum = DateTime.Today;
             job.Benutzer = _man.Benutzer.Name;

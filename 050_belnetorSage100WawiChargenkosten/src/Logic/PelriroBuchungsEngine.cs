@@ -9,7 +9,6 @@ using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Chargenkosten;
 using belnetor.Sage100.Wawi.Chargenkosten.Configuration;
 using belnetor.Sage100.Wawi.Chargenkosten.Data;
-using belnetor.Sage100.Wawi.Chargenkosten.Data.Tools;
 using belnetor.Sage100.Wawi.Chargenkosten.DataAccess;
 using belnetor.Sage100.Wawi.Chargenkosten.Entities;
 using belnetor.Sage100.Wawi.Chargenkosten.Helper;

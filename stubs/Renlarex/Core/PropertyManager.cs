@@ -29,6 +29,7 @@ namespace Renlarex.Core.Tools
 
         public object GetValue(int id, bool allUsers) => GetValue(id);
         public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
+        public object GetValue(int id, bool allUsers, bool noCache) => GetValue(id);
 
         public string GetStringValue(int id) => ConversionHelper.ToString(GetValue(id));
         public short GetShortValue(int id) => ConversionHelper.ToInt16(GetValue(id));

@@ -82,7 +82,7 @@ namespace Renlarex.OfficeLine.Data
         public ConnectionAdoNet ConnectionAdoNet { get; }
         public GenericLookup Lookup => GenericConnection.Lookup;
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
-        public string ConnectionSettings => GenericConnection.ConnectionSettings;
+        public ConnectionSettings ConnectionSettings => GenericConnection.ConnectionSettings;
         private Renlarex.OfficeLine.Data.Entities.Main.MainEntities _entities;
         /// <summary>The entity layer: typed rows of the company tables.</summary>
         public Renlarex.OfficeLine.Data.Entities.Main.MainEntities Entities => _entities ?? (_entities = new Renlarex.OfficeLine.Data.Entities.Main.MainEntities(this));
@@ -157,13 +157,13 @@ namespace Renlarex.OfficeLine.Data
             Connection = new TSqlConnection("Data Source=" + databaseFile);
             Connection.Open();
             Lookup = new GenericLookup(this);
-            ConnectionSettings = databaseFile;
+            ConnectionSettings = new ConnectionSettings(databaseFile);
         }
 
         public TSqlConnection Connection { get; }
         public IDbTransaction Transaction => _transaction;
         public GenericLookup Lookup { get; }
-        public string ConnectionSettings { get; }
+        public ConnectionSettings ConnectionSettings { get; }
         public int TransactionLevel => _level;
         /// <summary>An inner level was rolled back: the outermost commit rolls back instead.</summary>
         public bool PendingRollback { get; private set; }

@@ -135,6 +135,14 @@ namespace Renlarex.OfficeLine.Engine
             return GarritixDefinitionManager.Fire(context);
         }
 
+        /// <summary>Fires an add-on's own GARRITIX list, known by its name only, to every registered handler.</summary>
+        public bool ExecuteGARRITIX(string listName, GarritixContextEngine context)
+        {
+            context.CustomListname = listName;
+            context.Mandant = this;
+            return GarritixDefinitionManager.Fire(context);
+        }
+
         /// <summary>Host module licences (tokens such as "LagerErweitert"): the stand-in host is licensed for its base
         /// modules only, so no token is active.</summary>
         public bool IsLicenseTokenActive(string token) => false;
@@ -199,7 +207,9 @@ namespace Renlarex.OfficeLine.Engine
 
         public Mandant Mandant { get; internal set; }
         public GarritixDefinitionManager.GarritixListId ListId { get; internal set; }
-        public string Listname => ListId.ToString();
+        public string Listname => CustomListname ?? ListId.ToString();
+        /// <summary>The name of an add-on's own list (Mandant.ExecuteGARRITIX(string, …)).</summary>
+        internal string CustomListname { get; set; }
         public bool Cancel { get; set; }
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; set; } = new ParameterBag();

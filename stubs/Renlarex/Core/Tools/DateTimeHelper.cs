@@ -25,5 +25,7 @@ namespace Renlarex.Core.Tools
         public static bool IsValidDate(object value) => IsDate(value) && ConversionHelper.ToDateTime(value) >= Min;
         public static bool IsValidDateTime(object value) => IsValidDate(value);
         public static bool IsValidDate(this DateTime value) => IsValidDate((object)value);
+        public static bool IsValidDate(this DateTime? value) => value.HasValue && IsValidDate((object)value.Value);
+        public static bool IsValidDateTime(this DateTime value) => IsValidDate((object)value);
     }
 }

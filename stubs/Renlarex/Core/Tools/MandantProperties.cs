@@ -63,6 +63,13 @@ namespace Renlarex.Core.Tools
             return v == null ? defaultValue : ConversionHelper.ToBoolean(v);
         }
 
+        public const int IdPpsPelriroJournal = 59018;
+        public const int IdPpsKostenberechnungsBasis = 59019;
+        public short GetPpsPelriroJournal(short defaultValue) => Get(IdPpsPelriroJournal, defaultValue);
+        public short PpsKostenberechnungsBasis { get => Get(IdPpsKostenberechnungsBasis, 0); set => _set[IdPpsKostenberechnungsBasis] = value; }
+
+        public bool GetBoolean(int id) => GetBoolean(id, false);
+
         public short GetInt16(int id) => Get(id, 0);
 
         public int GetInt32(int id)

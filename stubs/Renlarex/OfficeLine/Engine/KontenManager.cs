@@ -34,7 +34,7 @@ namespace Renlarex.OfficeLine.Engine
                 {
                     if (!r.Read()) return null;
                     Func<int, string> s = i => r.IsDBNull(i) ? null : Convert.ToString(r.GetValue(i), CultureInfo.InvariantCulture);
-                    return new Konto { Kontonummer = s(0), Bezeichnung = s(1), Art = s(2), Preset = s(3), Typ = typ };
+                    return new Konto { Kontonummer = s(0), Bezeichnung = s(1), Art = s(2), Preset = s(3), Typ = kontoTyp };
                 }
             }
         }

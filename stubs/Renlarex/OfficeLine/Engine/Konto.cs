@@ -8,6 +8,10 @@ namespace Renlarex.OfficeLine.Engine
         public string Bezeichnung { get; set; }
         public string Art { get; set; }
         public string Preset { get; set; }
-        public KontoType Typ { get; set; }
+        public short Typ { get; set; }
+        public short SammelKonto { get; set; }
+
+        /// <summary>Reads the account of the number set; the stand-in keeps the number, the booking checks it when it is saved.</summary>
+        public void Read() { }
     }
 }

@@ -7,6 +7,9 @@ namespace Renlarex.OfficeLine.Engine
         Konto = 1,
         Kostenstelle = 2,
         Kostentraeger = 3,
+        /// <summary>Subsidiary ledger (Nebenbuch) and revenue accounts, as the booking types of 050 name them.</summary>
+        Nebenbuch = 4,
+        Erloeskonto = Sachkonto,
         /// <summary>The ledger accounts of financial accounting (Sachkonten).</summary>
         Finanzrechnung = Sachkonto
     }

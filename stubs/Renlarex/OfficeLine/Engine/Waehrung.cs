@@ -11,6 +11,7 @@ namespace Renlarex.OfficeLine.Engine
         public short Nachkommastellen { get; set; } = 2;
         public decimal Kurs { get; set; } = 1m;
         public bool Floating { get; set; }
+        public bool IsEUR => Kennzeichen == "EUR";
 
         public decimal Round(decimal value) => Math.Round(value, Nachkommastellen, MidpointRounding.AwayFromZero);
         public bool IsFloating(int periode, Waehrung eigenwaehrung) => Floating && eigenwaehrung?.Kennzeichen != Kennzeichen;

@@ -9,6 +9,8 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
     public class Buchung
     {
         public short Journal { get; set; }
+        public short Status { get; set; }
+        public string Wkz { get; set; }
         public int Periode { get; set; }
         public int SitzungsHandle { get; set; }
         public Konto KontoSoll { get; set; }

@@ -5,7 +5,7 @@ using Renlarex.OfficeLine.Engine;
 
 namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
 {
-    public class Sitzung
+    public class Sitzung : IDisposable
     {
         private readonly Mandant _man;
 
@@ -21,5 +21,16 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
                 ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
             return h;
         }
+
+        /// <summary>Opens a new session of the period and name.</summary>
+        public int GetNewHandle(int periode, string bezeichnung, DateTime datum, int journal, int typ, string benutzer)
+        {
+            var h = _man.MainDevice.GetTan("Buchungssitzung", _man.Id);
+            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungssitzungen (Mandant, Handle, Periode, Bezeichnung, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @p, @b, @d, @j, @u, -1)",
+                ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
+            return h;
+        }
+
+        public void Dispose() { }
     }
 }

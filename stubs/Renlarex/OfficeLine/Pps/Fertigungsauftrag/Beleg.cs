@@ -140,6 +140,17 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             return true;
         }
 
+        /// <summary>Reopens an ended order (IstBeendet reset).</summary>
+        public bool Reaktivieren(bool mitUnterbaugruppen, bool mitPositionen, bool silent)
+        {
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET IstBeendet = 0, Istendtermin = NULL WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            cmd.ExecuteNonQuery();
+            IstBeendet = false;
+            return true;
+        }
+
         /// <summary>Marks the order as ended (IstBeendet, actual end date).</summary>
         public bool BelegBeenden(int belegHandle, Mandant mandant, bool mitUnterbaugruppen)
         {

@@ -242,5 +242,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int Preisquotient { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal VKRoherloes { get; set; }
+        public decimal VKMittlererEKPreis { get; set; }
+        /// <summary>The process-line handle given to a position not saved yet.</summary>
+        public int VorgangspositionsHandleNew { get; set; }
     }
 }

@@ -5,6 +5,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
     public class LagerPosition
     {
         public int PlatzHandle { get; set; }
+        /// <summary>The stock row (ELBELORLagerplatzbestaende.BestandsID).</summary>
+        public int BestandsHandle { get; set; }
         public string Kurzbezeichnung { get; set; } = string.Empty;
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }

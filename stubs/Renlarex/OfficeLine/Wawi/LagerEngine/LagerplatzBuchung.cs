@@ -40,6 +40,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public Lagerbewegungsart Lagerbewegungsart { get; set; }
         public string Bewegungsart { get; set; }
         public int BuchungsHandle { get; set; }
+        /// <summary>The stock row (ELBELORLagerplatzbestaende.BestandsID) the booking is meant for.</summary>
+        public int BestandsHandle { get; set; }
         public string Referenz { get; set; }
         public string Memo { get; set; }
         public DateTime Bewegungsdatum { get; set; }

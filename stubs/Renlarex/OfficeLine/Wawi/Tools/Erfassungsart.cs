@@ -13,5 +13,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // Framework-contract confirmations (036) are documents of the sales/purchase tables.
         RahmenauftragsbestaetigungVK = Verkauf,
         RahmenauftragsbestaetigungEK = Einkauf,
+        // batch costs (050): goods receipts are purchase documents, delivery notes sales documents
+        WE = Einkauf,
+        Wareneingangsbeleg = Einkauf,
+        Lieferschein = Verkauf,
+        InternerLieferschein = Verkauf,
     }
 }

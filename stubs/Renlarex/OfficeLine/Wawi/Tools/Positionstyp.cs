@@ -17,6 +17,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the document control (048)
         Normal = Artikel,
         Freitext = 9,
-        Lohn = 10
+        Lohn = 10,
+        Stueckliste = 11
     }
 }
