@@ -20,7 +20,12 @@ namespace belnetor.Sage100.Wawi.Chargenkosten
             /// <summary>
             /// Chargenpreis wird überschrieben wenn der alte Preis den Wert "0" hat
             /// </summary>
-            OverwritePreisNull = 2
+            OverwritePreisNull = 2,
+
+            /// <summary>
+            /// Chargenpreis wird kalkulatorisch berechnet; der EK-Einzelpreis bleibt stehen
+            /// </summary>
+            Kalkulatorisch = 3
         }
     }
 }

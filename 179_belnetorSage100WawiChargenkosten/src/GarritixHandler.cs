@@ -81,7 +81,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.GARRITIX
             }
         }
 
-        private bool EkBelegPositionSave(Renlarex.OfficeLine.Engine.Mandant mandant, BelegPosition belPos)
+        private bool EkBelegPositionSave(Renlarex.OfficeLine.Engine.Mandant mandant, Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition belPos)
         {
             var ch = new BelegKostenManager(mandant, new KostenConfig(mandant));
 

@@ -12,7 +12,6 @@ using Renlarex.Shared.RealTimeData;
     using System.Runtime;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration;
-using belnetor.Sage100.Integration.Sage100;
 
 using belnetor.Sage100.Wawi.Chargenkosten.Configuration;
 

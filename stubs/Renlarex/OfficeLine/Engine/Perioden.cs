@@ -24,5 +24,9 @@ namespace Renlarex.OfficeLine.Engine
                 return v == null || v is DBNull ? date.Year * 1000 + date.Month : Convert.ToInt32(v, CultureInfo.InvariantCulture);
             }
         }
+
+        /// <summary>True when the period (PeriodeGesamt) is locked (ELBELORMandantenPerioden.Gesperrt).</summary>
+        public bool IsPeriodeLocked(int periode) =>
+            _man.MainDevice.Lookup.GetInt32("Gesperrt", "ELBELORMandantenPerioden", "Mandant = " + _man.Id + " AND PeriodeGesamt = " + periode) != 0;
     }
 }
