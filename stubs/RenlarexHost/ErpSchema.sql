@@ -2514,3 +2514,25 @@ CREATE TABLE ELBELORArtikelZubehoerStaffel (
     ZubehoerMenge decimal(18,6) NULL
 )
 GO
+-- 161/050 belnetor.Sage100.Wawi.Chargenkosten: the batches of document positions
+GO
+CREATE TABLE KHKVKBelegePositionenChargen (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    BelPosStID int NOT NULL DEFAULT 0,
+    Charge varchar(50) NOT NULL,
+    Menge decimal(19,6) NULL,
+    Einzelpreis decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, BelPosID, BelPosStID, Charge)
+)
+GO
+CREATE TABLE KHKEKBelegePositionenChargen (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    BelPosStID int NOT NULL DEFAULT 0,
+    Charge varchar(50) NOT NULL,
+    Menge decimal(19,6) NULL,
+    Einzelpreis decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, BelPosID, BelPosStID, Charge)
+)
+GO

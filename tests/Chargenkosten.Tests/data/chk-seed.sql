@@ -1,0 +1,15 @@
+-- Seed for the batch-cost jobs (CHK-01 … CHK-08), on top of tests/Telrirel.Tests/data/telrirel-seed.sql (documents,
+-- article A-100): the batches of the goods receipt (EK BelID 2, position 401: 48 pieces = 30 of CH-1 + 18 of CH-2)
+-- and of the delivery note (VK BelID 2, position 201: 36 pieces of CH-1), freight 24.00 on the goods receipt split
+-- fully onto position 401, customs 6.00 referenced, and one stored manual batch-cost record of CH-1.
+INSERT INTO KHKEKBelegePositionenChargen (Mandant, BelPosID, BelPosStID, Charge, Menge, Einzelpreis) VALUES (1, 401, 0, 'CH-1', 30, 0.25), (1, 401, 0, 'CH-2', 18, 0.25)
+GO
+INSERT INTO KHKVKBelegePositionenChargen (Mandant, BelPosID, BelPosStID, Charge, Menge, Einzelpreis) VALUES (1, 201, 0, 'CH-1', 36, 0)
+GO
+INSERT INTO abaEKBelegeZusatzkosten (Mandant, BelID, ID, Kostenart, Bezeichnung, Wirkung, ReferenzBelID, ReferenzWirkung, BetragEW) VALUES (1, 2, 1, 'FRACHT', 'Fracht', 1, 0, 0, 24), (1, 2, 2, 'ZOLL', 'Zoll', 1, 1, 1, 6)
+GO
+INSERT INTO abaEKBelegeZusatzkostenSplit (Mandant, BelID, ID, BelPosID, BetragEW) VALUES (1, 2, 1, 401, 24), (1, 2, 2, 401, 6)
+GO
+INSERT INTO dalnoViaKosten (Mandant, Artikelnummer, AuspraegungID, Charge, Kostenart, Bezeichnung, Betrag, IstManuell, Zuordnungsart, Datum)
+VALUES (1, 'A-100', 0, 'CH-1', 'PRUEF', 'Laborprüfung', 12.5, -1, 2, '2026-12-16')
+GO
