@@ -34,8 +34,8 @@ public class TCPIPHelper
     public string SendCommand(string command)
     {
         // Blocks the caller on the async helper, which applies the connect timeout and rethrows
-        // failures instead of swallowing them.
-        return new TcpIpHelper(_conn).SendCommand(command).GetAwaiter().GetResult();
+        // failures instead of swallowing them; it runs on the thread pool, so a UI caller does not wait on itself.
+        return System.Threading.Tasks.Task.Run(() => new TcpIpHelper(_conn).SendCommand(command)).GetAwaiter().GetResult();
     }
 
     /// <summary>

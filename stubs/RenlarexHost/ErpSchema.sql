@@ -2483,9 +2483,8 @@ CREATE TABLE ELBELORArtikelplanungPositionen (
     PRIMARY KEY (Mandant, PlanPosID)
 )
 GO
-ALTER TABLE USysSecurityUser ADD EMail varchar(255) NULL
-GO
 ALTER TABLE USysSecurityUser ADD Description varchar(255) NULL
+GO
 -- 048/049 (Belegsteuerung): accessory links of an article (purchase accessory lines) and their quantity/price tiers
 CREATE TABLE ELBELORArtikelZubehoer (
     ZubehoerID int NOT NULL,
@@ -2535,4 +2534,58 @@ CREATE TABLE KHKEKBelegePositionenChargen (
     Einzelpreis decimal(19,6) NULL,
     PRIMARY KEY (Mandant, BelPosID, BelPosStID, Charge)
 )
+GO
+-- 064/065 belnetor.Sage100.Wawi.Extension: picking zone of a warehouse and of a storage place, Wawi lock of a period
+GO
+ALTER TABLE ELBELORLagerorte ADD USER_Kommissionierzone varchar(255) NULL
+GO
+ALTER TABLE ELBELORLagerplaetze ADD USER_Kommissionierzone varchar(255) NULL
+GO
+ALTER TABLE ELBELORMandantenPerioden ADD USER_IstGesperrtWawi smallint NULL
+GO
+-- 187/073 belnetor.Sage100.Wawi.Kundenhierarchie: sales statistics per position, hierarchy on documents, units of positions
+GO
+CREATE TABLE ELBELORStatVK (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    BelPosId int NULL,
+    Kunde varchar(255) NULL,
+    Kundengruppe varchar(255) NULL,
+    Artikel varchar(255) NULL,
+    Menge decimal(21,8) NULL,
+    Umsatz decimal(21,8) NULL
+)
+GO
+ALTER TABLE ELBELORArtikelgruppen ADD TempSelectKey varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Kunde varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Kontor varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Zentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_intZentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKUmrechnung decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKEinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVKNKS smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasiseinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeBasisNKS smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0AdressNr int NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Kunde varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Kontor varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_Zentrale varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_intZentrale varchar(255) NULL
+GO
+-- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
+ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL
 GO

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
 //   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
-//                list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function>
+//                list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]...
 //                | invoke <Namespace.Type.Method> [.Property=value]... [arg]... [--then …] | sql <statement>
 using System;
 using System.Collections;
@@ -51,7 +51,7 @@ namespace RenlarexHost
             if (rest.Count == 0)
             {
                 Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
-                Console.Error.WriteLine("       list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
+                Console.Error.WriteLine("       list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]... | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
                 return 2;
             }
 
@@ -82,6 +82,7 @@ namespace RenlarexHost
                         case "garritix": rc = FireGarritix(man, cmdArgs); break;
                         case "macro": rc = RunMacro(man, assemblies, cmdArgs); break;
                         case "call": rc = RunCall(man, assemblies, cmdArgs); break;
+                        case "process": rc = RunProcess(man, assemblies, cmdArgs); break;
                         case "invoke": rc = Invoke(man, cmdArgs); break;
                         case "sql": rc = Sql(man, string.Join(" ", cmdArgs)); break;
                         default: Console.Error.WriteLine("unknown command " + rest[0]); return 2;
@@ -190,12 +191,29 @@ namespace RenlarexHost
                        ?? throw new ArgumentException("no AppLibrary call " + args[0]);
             var function = args.Count > 1 ? args[1] : string.Empty;
             var obj = Activator.CreateInstance(type);
+            // name=value after the function name: the macro variables the calling macro hands over
+            if (type.GetProperty("MacroTempVars", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(obj) is IDictionary<string, object> temp)
+                foreach (var kv in Pairs(args.Skip(2))) temp[kv.Key] = kv.Value;
             var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
             Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
             // the macro variables the call hands back
             if (type.GetProperty("MacroTempVars", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(obj) is IDictionary<string, object> vars)
                 foreach (var kv in vars) Console.WriteLine("  " + kv.Key + " = " + kv.Value);
             return 0;
+        }
+
+        /// <summary>Runs a business process (data service) by its class name: name=value are its custom parameters; prints the rows it returns.</summary>
+        private static int RunProcess(Mandant man, List<Assembly> assemblies, List<string> args)
+        {
+            var type = assemblies.SelectMany(HostSession.Types).FirstOrDefault(t => !t.IsAbstract && (t.Name == args[0] || t.FullName == args[0])
+                                     && typeof(Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase).IsAssignableFrom(t))
+                       ?? throw new ArgumentException("no business process " + args[0]);
+            var prms = new NamedParameters();
+            prms.AddRange(Pairs(args.Skip(1)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+            var result = ((Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase)Activator.CreateInstance(type)).Run(man, prms, null);
+            Console.WriteLine("process " + args[0] + ": " + result.Count + " row(s)" + (result.ErrorMessage != null ? ", error: " + result.ErrorMessage : ""));
+            foreach (var row in result) Console.WriteLine("  " + row);
+            return result.Error != null ? 3 : 0;
         }
 
         /// <summary>Results of the invokes of this run: $1, $2, … in later arguments.</summary>
