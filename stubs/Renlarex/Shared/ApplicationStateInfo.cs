@@ -46,7 +46,6 @@ namespace Renlarex.OfficeLine.Shared
         public string ParentErrorPrefix { get; set; }
 
         public int Count => _items.Count;
-        public void ForEach(Action<ApplicationStateInfoItem> action) => _items.ForEach(action);
         public int NumberOfErrors => _items.Count(i => i.Severity == ApplicationStateSeverity.Error);
         public int NumberOfWarnings => _items.Count(i => i.Severity == ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem this[int index] => _items[index];
