@@ -101,6 +101,9 @@ namespace RenlarexHost
                 case L.Bestell_Angebot_Position_nach_Übernehmen:
                 case L.Vorgang_Position_Artikel_setzen:
                 case L.Vorgang_Position_Neuberechnen:
+                // batch costs (179): a position saved, the sales prices of a position calculated
+                case L.BelegPos_Save:
+                case L.BelegPosAEP_AfterCalcPreiseVk:
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.Beleg_Positionen_kopieren:
                 case L.Beleg_Positionen_klonen:

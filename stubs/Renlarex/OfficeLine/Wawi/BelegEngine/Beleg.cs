@@ -313,6 +313,18 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                             pos.Lagerplatz = pos.Lagerplatz ?? new LagerPositionCollection();
                             pos.Lagerplatz.Add(new LagerPosition { PlatzHandle = Get<int>(r, "PlatzID"), Menge = Get<decimal>(r, "Menge"), MengeBasis = Get<decimal>(r, "MengeBasis") });
                         }
+            // the batches of the positions (KHKVKBelegePositionenChargen / KHKEKBelegePositionenChargen), on the first stock place
+            var chargenTable = Table.Replace("ELBELOR", "KHK") + "PositionenChargen";
+            if (ObjectExists(chargenTable))
+                foreach (var pos in Positionen)
+                    using (var cmd = Command("SELECT Charge, Menge FROM " + chargenTable + " WHERE Mandant = @man AND BelPosID = @pos AND BelPosStID = 0 ORDER BY Charge", "man", Mandant.Id, "pos", pos.Handle))
+                    using (var r = cmd.ExecuteReader())
+                        while (r.Read())
+                        {
+                            pos.Lagerplatz = pos.Lagerplatz ?? new LagerPositionCollection();
+                            if (pos.Lagerplatz.Count == 0) pos.Lagerplatz.Add(new LagerPosition { Menge = pos.Menge, MengeBasis = pos.MengeBasis });
+                            pos.Lagerplatz[0].ChargenCollection.Add(new ChargenEintrag { Charge = Get<string>(r, "Charge"), Menge = Get<decimal>(r, "Menge") });
+                        }
             return true;
         }
 
