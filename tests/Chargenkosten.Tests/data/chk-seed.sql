@@ -19,3 +19,6 @@ GO
 -- company properties of the batch costs: sales gross margin and PPS prices calculated in full (-1)
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250201001, 0, '*', '-1'), (1, 250201002, 0, '*', '-1')
 GO
+-- the delivery note type sets the batch price on save (mode 1, basis: the position's own batches)
+UPDATE ELBELORVKBelegarten SET USER_ChargenpreisModus = 1, USER_ChargenpreisBasisBelegart = 'AKT' WHERE Kennzeichen = 'VVL'
+GO

@@ -144,3 +144,13 @@ ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_FaBelID', 4, 'FaBelID', 255, -1, 0, 0, 0)
 GO
+-- the document-type fields of the batch price (179 BelegPos_Save): mode (0 none, 1 overwrite, 2 only a price of 0, 3 calculated)
+-- and the document type whose batches are the basis (empty/AKT: the position's own)
+ALTER TABLE ELBELORVKBelegarten ADD USER_ChargenpreisModus smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_ChargenpreisModus', 3, 'ChargenpreisModus', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_ChargenpreisBasisBelegart varchar(255) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_ChargenpreisBasisBelegart', 10, 'ChargenpreisBasisBelegart', 255, -1, 0, 0, 0)
+GO
