@@ -11,6 +11,7 @@ namespace Renlarex.OfficeLine.Engine
         public short Nachkommastellen { get; set; } = 2;
         public decimal Kurs { get; set; } = 1m;
         public bool Floating { get; set; }
+        public bool IsEUR => Kennzeichen == "EUR";
 
         /// <summary>Rounds a cash amount to the currency's decimals.</summary>
         public decimal RoundCash(decimal value) => Round(value);

@@ -32,7 +32,7 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungserfassung
             b.KostenBuchungenSoll.AddRange(satz.KostenBuchungenSoll);
             foreach (var o in satz.OPPositionen)
             {
-                o.KontokorrentNummer = satz.KontoHaben.Typ == KontoType.Konto ? satz.KontoHaben.Kontonummer : satz.KontoSoll.Kontonummer;
+                o.KontokorrentNummer = satz.KontoHaben.Typ == (short)KontoType.Konto ? satz.KontoHaben.Kontonummer : satz.KontoSoll.Kontonummer;
                 o.KontoTyp = (short)KontoType.Konto;
                 b.OPPositionen.Add(o);
             }

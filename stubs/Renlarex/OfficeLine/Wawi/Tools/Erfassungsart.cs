@@ -22,5 +22,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eink = Einkauf,
         Ausg = Verkauf,
         Keine = 0,
+        // batch costs (050): goods receipts are purchase documents, delivery notes sales documents
+        WE = Einkauf,
+        Wareneingangsbeleg = Einkauf,
+        Lieferschein = Verkauf,
+        InternerLieferschein = Verkauf,
     }
 }
