@@ -1,4 +1,5 @@
 using belnetor.Sage100.Integration.Data;
+using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 
 namespace belnetor.Sage100.Wawi.VerpackVerordnung
@@ -32,7 +33,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
                                                                           mandant.MainDevice.RealTransaction(),
                                                                           Table,
                                                                           _clause,
-                                                                          ignorePropertyNames: IgnoreProperties);
+                                                                          ignoreProperties: IgnoreProperties);
             if (item.ID != 0)
                 GenericDeviceDapper.Execute(mandant.MainDevice, sql, item);
             else

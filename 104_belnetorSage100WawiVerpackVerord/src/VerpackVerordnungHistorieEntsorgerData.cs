@@ -1,4 +1,5 @@
 using belnetor.Sage100.Integration.Data;
+using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 
 namespace belnetor.Sage100.Wawi.VerpackVerordnung
@@ -32,8 +33,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
             var sql = SqlBuilder.GetSqlInsertString<VerpackVerordnungHistorieEntsorgerItem>(mandant.MainDevice.RealConnection(),
                                                                                             mandant.MainDevice.RealTransaction(),
                                                                                             Table,
-                                                                                            ignorePropertyNames: IgnoreProperties,
-                                                                                            scopeIdentity: true);
+                                                                                            ignoreProperties: IgnoreProperties);
             // SCOPE_IDENTITY returns the identity made in this batch and ignores identities made
             // by triggers in other scopes.
             sql += "; select SCOPE_IDENTITY();";

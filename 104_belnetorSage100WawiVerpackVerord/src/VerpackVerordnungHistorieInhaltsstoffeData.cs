@@ -1,4 +1,5 @@
 using belnetor.Sage100.Integration.Data;
+using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 
 namespace belnetor.Sage100.Wawi.VerpackVerordnung
@@ -33,8 +34,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
             var sql = SqlBuilder.GetSqlInsertString<VerpackVerordnungHistorieInhaltsstoffeItem>(mandant.MainDevice.RealConnection(),
                                                                                             mandant.MainDevice.RealTransaction(),
                                                                                             Table,
-                                                                                            ignorePropertyNames: IgnoreProperties,
-                                                                                            scopeIdentity: true);
+                                                                                            ignoreProperties: IgnoreProperties);
             sql += "; select SCOPE_IDENTITY();";
 
             item.ID = GenericDeviceDapper.ExecuteScalar<int>(mandant.MainDevice, sql, item);

@@ -17,6 +17,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the document control (048)
         Normal = Artikel,
         Freitext = 9,
-        Lohn = 10
+        Lohn = 10,
+        // names of the packaging regulation (104)
+        Endsummenartikel = 11,
+        TauschgeraetLagerfaehig = 12
     }
 }
