@@ -1,5 +1,5 @@
 using System;
-using Constants.Lizenzierung;
+using static belnetor.Sage100.Wawi.VerpackVerordnung.Constants.Lizenzierung;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.Shared.RealTimeData.LibraryInterface;
@@ -18,7 +18,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung.RealTimeData
 				switch (FunctionName)
 				{
 					case "SecurityLicenseEditVerpackVerordnung":
-						LicenseEdit(SecurityApps.RealTimeDataReporting);
+						LicenseEdit(SecurityApps.VerpackVerordnung);
 						break;
 				}
 
@@ -45,7 +45,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung.RealTimeData
 				switch (securityAppId)
 				{
 					// This module's licence is edited without the client-side security check.
-					case SecurityApps.RealTimeDataReporting:
+					case SecurityApps.VerpackVerordnung:
 						appNames = "Verpackungsverordnung";
 						securityClientCheck = false;
 						break;

@@ -39,5 +39,15 @@ namespace Renlarex.Core.Tools
 
         /// <summary>True for null, "" and blanks only.</summary>
         public static bool IsEmpty(this string value) => string.IsNullOrWhiteSpace(value);
+
+        /// <summary>The text without one pair of enclosing quotes ('...' or "..."), a doubled quote inside made single; null stays null.</summary>
+        public static string FormatUnQuoted(this string value)
+        {
+            if (value == null) return null;
+            var t = value.Trim();
+            if (t.Length >= 2 && (t[0] == '\'' || t[0] == '"') && t[t.Length - 1] == t[0])
+                return t.Substring(1, t.Length - 2).Replace(new string(t[0], 2), t[0].ToString());
+            return value;
+        }
     }
 }
