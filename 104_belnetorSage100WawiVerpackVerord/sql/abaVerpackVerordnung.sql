@@ -200,8 +200,29 @@ CREATE TABLE abaVerpackVerordnungRecalc (
     A1Land nvarchar(255) NULL,
     Entsorger nvarchar(255) NULL,
     Liefertermin datetime NULL,
-    ChargeErstellungsdatum datetime NULL,
     Menge decimal(28,8) NULL,
     GesamtpreisInternEW decimal(28,8) NULL
+);
+GO
+-- Batch input chain that 104's RessourcenHelper reads (the columns it uses)
+CREATE TABLE abaRvbWareneinsatzChargenIn (
+    Mandant smallint NULL,
+    BelID int NULL,
+    WEArtikelnummer nvarchar(255) NULL,
+    WEAuspraegungID int NULL,
+    LevelIndex nvarchar(255) NULL,
+    KeyValueFirstLevel nvarchar(255) NULL,
+    KeyValueLevel nvarchar(max) NULL,
+    FaktorToFirstLevel decimal(28,12) NULL
+);
+GO
+-- Resources of an article over all bill-of-material levels (a view on the ERP side; here the columns 104 reads)
+CREATE TABLE abaVwVerpackungsverordnungRessourcenRekursiv (
+    Mandant smallint NULL,
+    KeyValueArtikelnummer nvarchar(255) NULL,
+    KeyValueAuspraegungID int NULL,
+    Ressourcenummer nvarchar(255) NULL,
+    AuspraegungID int NULL,
+    EinsatzMenge decimal(28,12) NULL
 );
 GO

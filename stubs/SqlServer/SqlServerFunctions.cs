@@ -17,6 +17,9 @@ namespace SqlServerStandIn
             c.CreateFunction("GETUTCDATE", () => DateTime.UtcNow.ToString(DateFormat, CultureInfo.InvariantCulture));
             c.CreateFunction("NEWID", () => Guid.NewGuid().ToString().ToUpperInvariant());
             c.CreateFunction("LEN", (object a) => IsNull(a) ? null : (object)Convert.ToString(a, CultureInfo.InvariantCulture).TrimEnd(' ').Length, true);
+            // CHARINDEX(find, text[, start]): 1-based position of find in text (case-insensitive as the default collation), 0 when absent
+            c.CreateFunction("CHARINDEX", (object f, object a) => IsNull(f) || IsNull(a) ? null : (object)(long)(Convert.ToString(a, CultureInfo.InvariantCulture).IndexOf(Convert.ToString(f, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase) + 1), true);
+            c.CreateFunction("REVERSE", (object a) => IsNull(a) ? null : (object)new string(Convert.ToString(a, CultureInfo.InvariantCulture).Reverse().ToArray()), true);
             c.CreateFunction("DATEADD", (string part, long n, object date) => IsNull(date) ? null : Format(DateAdd(part, n, ToDate(date))), true);
             c.CreateFunction("DATEDIFF", (string part, object a, object b) => IsNull(a) || IsNull(b) ? null : (object)DateDiff(part, ToDate(a), ToDate(b)), true);
             c.CreateFunction("DATEPART", (string part, object a) => IsNull(a) ? null : (object)DatePart(part, ToDate(a)), true);

@@ -16,6 +16,8 @@ namespace SqlServerStandIn
         private const string Hint = @"(?:NOLOCK|READUNCOMMITTED|READCOMMITTED|UPDLOCK|ROWLOCK|HOLDLOCK|READPAST|TABLOCKX?|XLOCK|PAGLOCK|NOWAIT|REPEATABLEREAD|SERIALIZABLE|FASTFIRSTROW)";
         private static readonly Regex TableHints = new Regex(@"\bWITH\s*\(\s*" + Hint + @"(?:\s*,\s*" + Hint + @")*\s*\)", Opt);
         private static readonly Regex BareNoLock = new Regex(@"\(\s*NOLOCK\s*\)", Opt);
+        // query hints at the end of a statement (OPTION (MAXRECURSION n), OPTION (RECOMPILE)): SQLite has no limit to set
+        private static readonly Regex QueryHint = new Regex(@"\bOPTION\s*\(\s*(?:MAXRECURSION\s+\d+|RECOMPILE)\s*\)", Opt);
         private static readonly Regex Dbo = new Regex(@"(?<![\w\]])(?:\[dbo\]|dbo)\.", Opt);
         private static readonly Regex Top = new Regex(@"\bSELECT(\s+DISTINCT)?\s+TOP\s*(?:\(\s*([^)]+?)\s*\)|(\d+|@\w+))", Opt);
         private static readonly Regex ScopeIdentity = new Regex(@"\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\b", Opt);
@@ -59,6 +61,7 @@ namespace SqlServerStandIn
 
             code = TableHints.Replace(code, "");
             code = BareNoLock.Replace(code, "");
+            code = QueryHint.Replace(code, "");
             code = Dbo.Replace(code, "");
             code = ScopeIdentity.Replace(code, "last_insert_rowid()");
             code = RowCount.Replace(code, "changes()");
