@@ -4,7 +4,7 @@ INSERT INTO abaVerpackVerordnungRecalc (Mandant, Erfassungsart, Periode, Artikel
 VALUES (1, 4000, 202601, 'VPV-100', 0, NULL, '2026-01-15', 0, 'D10000', 'DE', 'DE', '2026-01-15', 10, 25);
 -- article VPV-100 holds 120 g paper, valid in 2026; paper is counted in DE
 DELETE FROM abaVerpackVerordnungInhaltsstoffeArtikel WHERE Mandant = 1;
-INSERT INTO abaVerpackVerordnungInhaltsstoffeArtikel (Mandant, Artikelnummer, AuspraegungID, Inhaltsstoff, GueltigVon, GueltigBis, MengeInGramm, Vererbung) VALUES (1, 'VPV-100', 0, 'PAPIER', '2026-01-01', '2026-12-31', 120, 0);
+INSERT INTO abaVerpackVerordnungInhaltsstoffeArtikel (Mandant, Artikelnummer, AuspraegungID, Inhaltsstoff, GueltigVon, GueltigBis, MengeInGramm, Vererbung) VALUES (1, 'VPV-100', 0, 'PAPIER', '2026-01-01', '2026-12-31', 120, -1);
 DELETE FROM abaVerpackVerordnungInhaltsstoffeLaender WHERE Mandant = 1;
 INSERT INTO abaVerpackVerordnungInhaltsstoffeLaender (Mandant, Inhaltsstoff, Land, GueltigVon, GueltigBis, StatistikMode) VALUES (1, 'PAPIER', 'DE', '2026-01-01', '2026-12-31', 0);
 -- group KARTON: 85 g paper per piece, article VPV-100 inherits it
