@@ -2567,3 +2567,12 @@ GO
 -- 107 (data service ReportWiegeschein through 109 DruckAppDesignerData): report parts appended to another partner's
 ALTER TABLE USysMetadataCache ADD AppendToPartnerId varchar(255) NULL
 GO
+-- 104 VerpackVerordnung (packaging regulation): country of the document address, opt-out of the statistics quantities
+ALTER TABLE ELBELORVKBelege ADD A0Land varchar(3) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Land varchar(3) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
+GO
