@@ -2745,3 +2745,12 @@ CREATE TABLE ELBELORArtikelKunden (
     AuspraegungID int NOT NULL,
     PRIMARY KEY (Mandant, Kunde, Artikelnummer, AuspraegungID)
 )
+-- 104 VerpackVerordnung (packaging regulation): country of the document address, opt-out of the statistics quantities
+ALTER TABLE ELBELORVKBelege ADD A0Land varchar(3) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Land varchar(3) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
+GO

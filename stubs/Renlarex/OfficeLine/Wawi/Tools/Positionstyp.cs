@@ -30,6 +30,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         KommentarLangtext = 17,
         Zwischensumme = 18,
         Gruppensumme = 19,
-        Stueckliste = Stkl
+        Stueckliste = Stkl,
+        // names of the packaging regulation (104)
+        Endsummenartikel = 20,
+        TauschgeraetLagerfaehig = 21
     }
 }
