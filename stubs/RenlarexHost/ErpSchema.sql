@@ -2676,12 +2676,6 @@ CREATE TABLE ELBELORBuchungsmatrix (
     Buchungstext varchar(255) NULL
 )
 GO
-CREATE TABLE ELBELORSteuertabelle (
-    Land varchar(255) NOT NULL,
-    Steuercode smallint NOT NULL,
-    Steuersatz decimal(19,6) NULL
-)
-GO
 ALTER TABLE ELBELORVKBelegarten ADD StatistikUmsatzWirkung smallint NULL
 GO
 CREATE PROCEDURE spSysTan @Mandant smallint, @Table varchar(255), @Increment int, @Tan int OUTPUT
@@ -2745,6 +2739,7 @@ CREATE TABLE ELBELORArtikelKunden (
     AuspraegungID int NOT NULL,
     PRIMARY KEY (Mandant, Kunde, Artikelnummer, AuspraegungID)
 )
+GO
 -- 104 VerpackVerordnung (packaging regulation): country of the document address, opt-out of the statistics quantities
 ALTER TABLE ELBELORVKBelege ADD A0Land varchar(3) NULL
 GO
