@@ -39,6 +39,12 @@ Public Class abaEnum
         GESPERRT = 1
         UNBEPROBT = 2
         FREIGEGEBEN = 3
+        ''' <summary>Names of other versions (138, 162): blocked, released.</summary>
+        NichtFreigegeben = GESPERRT
+        Nicht_freigegeben = GESPERRT
+        Eingeschränkt = GESPERRT
+        FreigegebenZumDruck = FREIGEGEBEN
+        Preset_freigegeben = FREIGEGEBEN
         SONDERFREIGABE = 4
     End Enum
 

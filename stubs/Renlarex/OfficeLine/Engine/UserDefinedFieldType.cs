@@ -9,6 +9,17 @@ namespace Renlarex.OfficeLine.Engine
         Number = 4,
         Price = 5,
         Dates = 8,
-        Text = 10
+        Text = 10,
+        // names of other host versions (138, 162)
+        Boolean = Flag,
+        OneOutOfMany = SmallNumber,
+        Short = SmallNumber,
+        Integer = Number,
+        NumberWithoutDecimals = Number,
+        Decimal = Price,
+        NumberWithDecimals = Price,
+        DateTime = Dates,
+        Date = Dates,
+        String = Text
     }
 }

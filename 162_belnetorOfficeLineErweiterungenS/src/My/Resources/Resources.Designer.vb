@@ -1,0 +1,31 @@
+' The texts of the serial-number records (Resources.resx).
+Option Strict On
+Option Explicit On
+
+Namespace My.Resources
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
+    Friend Module Resources
+
+        Private resourceMan As Global.System.Resources.ResourceManager
+
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    resourceMan = New Global.System.Resources.ResourceManager("belnetor.OfficeLine.Erweiterungen.Seriennummern.Resources", GetType(Resources).Assembly)
+                End If
+                Return resourceMan
+            End Get
+        End Property
+
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+
+        Friend ReadOnly Property ErrorSeriennummernItemInit() As String
+            Get
+                Return ResourceManager.GetString("ErrorSeriennummernItemInit", Culture)
+            End Get
+        End Property
+
+    End Module
+
+End Namespace
