@@ -31,7 +31,8 @@ namespace belnetor.OfficeLine.Wawi.abaTools
 
         public LicErrorItem oItem(int index) => _items[index];
 
-        public LicErrorItem oItem(ref int index) => _items[index];
+        // the ByRef form for the C# callers that pass ref; its optional flag keeps Visual Basic callers on the ByVal form
+        public LicErrorItem oItem(ref int index, bool byRef = true) => _items[index];
 
         public void Add(int number, string description, string source) => _items.Add(new LicErrorItem(number, description, source));
 
