@@ -40,12 +40,14 @@ Public Class abaEnum
         GESPERRT = 1
         UNBEPROBT = 2
         FREIGEGEBEN = 3
-        ''' <summary>Names of other versions (138, 162): blocked, released.</summary>
+        ''' <summary>Names of other versions (131, 138, 162).</summary>
         NichtFreigegeben = GESPERRT
         Nicht_freigegeben = GESPERRT
         Eingeschränkt = GESPERRT
         FreigegebenZumDruck = FREIGEGEBEN
         Preset_freigegeben = FREIGEGEBEN
+        Undefined = UNBEKANNT
+        Ungeprueft = UNBEPROBT
         SONDERFREIGABE = 4
     End Enum
 

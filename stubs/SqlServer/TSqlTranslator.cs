@@ -33,6 +33,7 @@ namespace SqlServerStandIn
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
         private static readonly Regex SysObjects = new Regex(@"\bsys\.objects\b", Opt);
+        private static readonly Regex InfoSchemaColumns = new Regex(@"\bINFORMATION_SCHEMA\.COLUMNS\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         // datetime minus days as the last argument of DATEDIFF: DATEDIFF(WEEK, 0, MIN(d)-1) (SQLite would subtract from the text)
         private static readonly Regex DateDiffMinusDays = new Regex(@"(\bDATEDIFF\s*\(\s*\w+\s*,\s*[^,()]+,\s*)((?:MIN|MAX)\s*\(\s*[\w.\[\]]+\s*\)|[\w.\[\]]+)\s*-\s*(\d+)(?=\s*\))", Opt);
@@ -71,6 +72,7 @@ namespace SqlServerStandIn
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = SysObjects.Replace(code, "(SELECT name, type FROM sqlite_master)");
+            code = InfoSchemaColumns.Replace(code, "(SELECT m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
             code = LeftRightCall.Replace(code, m => "TSQL_" + m.Groups[1].Value.ToUpperInvariant() + "(");
             code = FormatCall.Replace(code, "TSQL_FORMAT(");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
