@@ -16,6 +16,14 @@ namespace Renlarex.OfficeLine.Engine
         Byte = 2,
         Integer = Number,
         Numeric = Price,
-        DateTime = Dates
+        DateTime = Dates,
+        // names of other host versions (138, 162)
+        Boolean = Flag,
+        OneOutOfMany = SmallNumber,
+        Short = SmallNumber,
+        NumberWithoutDecimals = Number,
+        Decimal = Price,
+        NumberWithDecimals = Price,
+        Date = Dates
     }
 }
