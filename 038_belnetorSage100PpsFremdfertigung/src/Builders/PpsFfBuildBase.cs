@@ -7,7 +7,6 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.Basic;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 
-using belnetor.Shared.Mvc;
 
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;

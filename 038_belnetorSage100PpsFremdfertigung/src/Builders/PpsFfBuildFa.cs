@@ -15,14 +15,12 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
-using belnetor.Shared.WildcardEngine;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
-using belnetor.Sage100.Integration.Pps.Ressourcen;
 
 using FA = Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using belnetor.Sage100.Integration.Extensions;
-using belnetor.Sage100.Integration.CustomObject;
 using belnetor.Sage100.Integration.Pps;
 namespace belnetor.Sage100.Pps.Fremdfertigung.Builders
 {
@@ -207,7 +205,7 @@ namespace belnetor.Sage100.Pps.Fremdfertigung.Builders
             verursacher.MengeBasis += differenzMengeBasis;
             // The delta is converted from base to the item's own unit, so quantity and base
             // quantity change together.
-            verursacher.Menge += artCalk.GetMenge(differenzMengeBasis, ArtikelMengenart.BaseQuantity, false);
+            verursacher.Menge += artCalk.GetMenge(differenzMengeBasis, ArtikelMengenart.Basismenge, false);
         }
 
         private void InitLagerplatz(FA.Beleg faBeleg, BelegPosition belPos)
@@ -242,7 +240,7 @@ namespace belnetor.Sage100.Pps.Fremdfertigung.Builders
 
             FA.Beleg faBeleg = FertigungsAuftragProvider.Create(Mandant, belPos.Artikelnummer, belPos.AuspraegungsHandle, variantePps, false);
             faBeleg.Fertigungsart = "EF";
-            faBeleg.Sollmenge = artCalk.GetMenge(belPos.MengeBasis, ArtikelMengenart.BaseQuantity, false);
+            faBeleg.Sollmenge = artCalk.GetMenge(belPos.MengeBasis, ArtikelMengenart.Basismenge, false);
             faBeleg.Fertigungsmenge = faBeleg.Sollmenge;
             AddVerursacherPps(faBeleg, belPos, artCalk);
 

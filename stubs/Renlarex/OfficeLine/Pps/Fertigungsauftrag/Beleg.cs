@@ -14,6 +14,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         private readonly Mandant _mandant;
 
         public Beleg(Mandant mandant) { _mandant = mandant; }
+        public Beleg() { }
+
+        public bool IstBegonnen { get; set; }
+        public bool IstEingelastet { get; set; }
+        public BelegVerursacherCollection VerursacherCollection { get; set; }
 
         public int BelegHandle { get; set; }
         public int StrukturHandle { get; set; }
@@ -126,6 +131,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 IstMenge = r.GetDecimal("Istmenge");
                 IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
                 IstBeendet = r.GetDBBoolean("IstBeendet");
+                IstBegonnen = !ConversionHelper.IsNullValue(r["IstBegonnen"]) && r.GetDBBoolean("IstBegonnen");
+                IstEingelastet = !ConversionHelper.IsNullValue(r["IstEingelastet"]) && r.GetDBBoolean("IstEingelastet");
                 Belegjahr = ConversionHelper.ToInt16(r["Belegjahr"]);
                 UserDefinedFields.Clear();
                 for (int i = 0; i < r.FieldCount; i++)
@@ -167,6 +174,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
     
         /// <summary>Recalculates the target quantities of the positions from the order's production quantity
         /// (quantity per unit × Fertigungsmenge, once-only quantities as they are).</summary>
+        public void Recalc() => Recalc(false);
+        public bool Save() => Save(false);
+        public bool Einlasten() => Einlasten(false);
+
         public void Recalc(bool mitUnterbaugruppen)
         {
             foreach (var p in Positionen)
@@ -225,8 +236,19 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             cmd.AppendInParameter("man", typeof(short), _mandant.Id);
             cmd.AppendInParameter("id", typeof(int), BelegHandle);
             cmd.ExecuteNonQuery();
+            IstEingelastet = true;
             if (mitUnterbaugruppen) foreach (var b in Belege) b.Einlasten(false);
             return true;
+        }
+
+        /// <summary>Takes the order out of capacity planning again (IstEingelastet off).</summary>
+        public void EinlastenUndo()
+        {
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET IstEingelastet = 0, IstEinlastungTermin = NULL WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            cmd.ExecuteNonQuery();
+            IstEingelastet = false;
         }
 
         /// <summary>Reopens an ended order (IstBeendet off, IstReaktiviert on).</summary>

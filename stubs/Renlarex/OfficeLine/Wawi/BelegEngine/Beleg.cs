@@ -88,6 +88,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         internal string PositionTable => Table + "Positionen";
 
         public int Handle { get; set; }
+        public int HandleNew => Handle;
+        public int VorgangsHandleNew => VorgangsHandle;
         public int Belegnummer { get; set; }
         public string Kennzeichen => Belegart?.Kennzeichen;
         /// <summary>Saved: the document was loaded from or written to the database.</summary>

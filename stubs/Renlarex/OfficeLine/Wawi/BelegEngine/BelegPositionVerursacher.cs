@@ -5,5 +5,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class BelegPositionVerursacher
     {
         public decimal MengeBasis { get; set; }
+        public Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher VerursacherTyp { get; set; }
+        public int VerursacherHandle { get; set; }
+        public int VerursacherSubHandle { get; set; }
+        public int ReferenzHandle { get; set; }
+        public int ReferenzSubHandle { get; set; }
     }
 }

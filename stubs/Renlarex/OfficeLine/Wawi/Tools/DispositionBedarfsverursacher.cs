@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Kundenauftragposition = 1,
         FertigungsauftragPosition = 2,
         EkBedarf = 3,
-        Einkauf = EkBedarf
+        Einkauf = EkBedarf,
+        Fertigung = FertigungsauftragPosition,
+        Bestellposition = 4
     }
 }
