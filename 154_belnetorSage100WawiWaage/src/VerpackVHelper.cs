@@ -62,7 +62,7 @@ namespace belnetor.Sage100.Wawi.Waage
 
             // Fixed tare is used only when a positive tare exists; otherwise the scale weighs
             // without tare.
-            order.Taremode = order.Tare > 0 ? TareMode.Fix : TareMode.None;
+            order.Taremode = order.Tare > 0 ? TareMode.Field : TareMode.Undefined;
 
             if (beleg.ArtikelItem(mandant).UserDefinedFields.Contains("USER_FastecOperationQuantityFactor"))
                 order.Tracks = beleg.ArtikelItem(mandant).UserDefinedFields["USER_FastecOperationQuantityFactor"].Value.ToInt32();

@@ -6,7 +6,7 @@ using belnetor.Sage100.Wawi.Waage.Helpers;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
-using Workspace.Waage.Helpers;
+using belnetor.Waage.Core;
 
 namespace belnetor.Sage100.Wawi.Waage
 {
