@@ -2,7 +2,6 @@ using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Pps.Data.Entities;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Shared.Data;
 using belnetor.Shared.Tools;

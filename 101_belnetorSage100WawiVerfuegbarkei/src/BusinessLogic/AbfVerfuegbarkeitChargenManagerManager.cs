@@ -12,6 +12,7 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using belnetor.Shared;
 using belnetor.Shared.Data;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand;

@@ -7,6 +7,7 @@ using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess;
 using belnetor.Shared.Data;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegBasic.Main;
@@ -16,7 +17,6 @@ using belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers;
-using belnetor.Sage100.Wawi.Verfuegbarkeit.Sicherheitsbestand;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Wawi.Tools;
 

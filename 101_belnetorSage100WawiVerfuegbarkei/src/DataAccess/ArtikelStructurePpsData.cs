@@ -7,6 +7,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Data;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
 {

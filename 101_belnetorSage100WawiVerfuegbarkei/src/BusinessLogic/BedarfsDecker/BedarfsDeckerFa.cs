@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions;
-using belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
+using static belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess;
 using belnetor.Sage100.Integration;

@@ -1,4 +1,4 @@
-using belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
+using static belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
 
 using belnetor.Shared;
 
