@@ -29,6 +29,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public List<BelegPosition> Positionen { get; } = new List<BelegPosition>();
         /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
         public List<Beleg> Belege { get; } = new List<Beleg>();
+        /// <summary>The order's originators (ELBELORPpsFaBelegeBedarfVerursacher), read by Load, written by Save.</summary>
+        public List<BelegVerursacher> VerursacherCollection { get; } = new List<BelegVerursacher>();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
         public string Variante { get; set; } = string.Empty;
         public string Bezeichnung1 { get; set; } = string.Empty;
@@ -52,6 +54,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         {
             Positionen.Clear();
             Belege.Clear();
+            VerursacherCollection.Clear();
             Errors.Clear();
         }
 
@@ -135,6 +138,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             using (var r = conn.ExecuteReader("SELECT * FROM ELBELORPpsFaBelegePositionen WHERE Mandant = " + _mandant.Id + " AND BelID = " + belegHandle + " ORDER BY Position, BelPosID"))
                 while (r.Read()) Positionen.Add(new BelegPosition(r));
             foreach (var p in Positionen) p.LoadArbeitsgaenge(_mandant);
+            using (var r = conn.ExecuteReader("SELECT * FROM ELBELORPpsFaBelegeBedarfVerursacher WHERE Mandant = " + _mandant.Id + " AND BelID = " + belegHandle))
+                while (r.Read())
+                    VerursacherCollection.Add(new BelegVerursacher { VerursacherTyp = (Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher)ConversionHelper.ToInt16(r["Verursachertyp"]),
+                        VerursacherHandle = r.GetInt32("VerursacherID"), VerursacherSubHandle = r.GetInt32("VerursacherSubID"), ReferenzHandle = r.GetInt32("ReferenzID"), MengeBasis = r.GetDecimal("MengeBasis") });
             if (mitUnterbaugruppen && StrukturHandle != 0)
             {
                 var ids = new List<int>();
@@ -148,6 +155,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             }
             return true;
         }
+
+        public bool BelegBeenden(int belegHandle, Mandant mandant) => BelegBeenden(belegHandle, mandant, false);
 
         /// <summary>Marks the order as ended (IstBeendet, actual end date).</summary>
         public bool BelegBeenden(int belegHandle, Mandant mandant, bool mitUnterbaugruppen)
@@ -181,7 +190,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             if (SollEndtermin < SollStarttermin) SollEndtermin = SollStarttermin;
         }
 
-        /// <summary>Writes the head (quantities, dates, texts) and the positions' target quantities back.</summary>
+        public bool Save() => Save(false);
+
+        public bool Save(bool mitUnterbaugruppen, bool mitTransaktion) => Save(mitUnterbaugruppen);
+
+        /// <summary>Writes the head (quantities, dates, texts), the positions' target quantities and the originators back.</summary>
         public bool Save(bool mitUnterbaugruppen)
         {
             var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET Sollmenge = @soll, Fertigungmenge = @fert, Istmenge = @ist, Sollstarttermin = @start, Sollendtermin = @ende, "
@@ -213,6 +226,22 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 pc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
                 pc.ExecuteNonQuery();
             }
+            var dv = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("DELETE FROM ELBELORPpsFaBelegeBedarfVerursacher WHERE Mandant = @man AND BelID = @id");
+            dv.AppendInParameter("man", typeof(short), _mandant.Id);
+            dv.AppendInParameter("id", typeof(int), BelegHandle);
+            dv.ExecuteNonQuery();
+            foreach (var v in VerursacherCollection)
+            {
+                var vc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("INSERT INTO ELBELORPpsFaBelegeBedarfVerursacher (Mandant, BelID, Verursachertyp, VerursacherID, VerursacherSubID, ReferenzID, MengeBasis) VALUES (@man, @id, @typ, @ver, @sub, @ref, @mb)");
+                vc.AppendInParameter("man", typeof(short), _mandant.Id);
+                vc.AppendInParameter("id", typeof(int), BelegHandle);
+                vc.AppendInParameter("typ", typeof(short), (short)v.VerursacherTyp);
+                vc.AppendInParameter("ver", typeof(int), v.VerursacherHandle);
+                vc.AppendInParameter("sub", typeof(int), v.VerursacherSubHandle);
+                vc.AppendInParameter("ref", typeof(int), v.ReferenzHandle);
+                vc.AppendInParameter("mb", typeof(decimal), v.MengeBasis);
+                vc.ExecuteNonQuery();
+            }
             if (mitUnterbaugruppen) foreach (var b in Belege) b.Save(false);
             return true;
         }
@@ -226,6 +255,16 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             cmd.AppendInParameter("id", typeof(int), BelegHandle);
             cmd.ExecuteNonQuery();
             if (mitUnterbaugruppen) foreach (var b in Belege) b.Einlasten(false);
+            return true;
+        }
+
+        /// <summary>Takes the order out of capacity planning again (IstEingelastet off).</summary>
+        public bool EinlastenUndo()
+        {
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET IstEingelastet = 0, IstEinlastungTermin = NULL WHERE Mandant = @man AND BelID = @id");
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), BelegHandle);
+            cmd.ExecuteNonQuery();
             return true;
         }
 

@@ -1,0 +1,10 @@
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Pps.Fertigungsauftrag.BelegVerursacher: one originator
+// (demand) of a production order, kept in ELBELORPpsFaBelegeBedarfVerursacher.
+using Renlarex.OfficeLine.Wawi.Basic;
+
+namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
+{
+    public class BelegVerursacher : BedarfVerursacherBasis
+    {
+    }
+}
