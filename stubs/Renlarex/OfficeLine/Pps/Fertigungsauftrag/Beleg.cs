@@ -180,11 +180,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             return true;
         }
     
-        /// <summary>Recalculates the target quantities of the positions from the order's production quantity
-        /// (quantity per unit × Fertigungsmenge, once-only quantities as they are).</summary>
         public void Recalc() => Recalc(false);
         public bool Einlasten() => Einlasten(false);
 
+        /// <summary>Recalculates the target quantities of the positions from the order's production quantity
+        /// (quantity per unit × Fertigungsmenge, once-only quantities as they are).</summary>
         public void Recalc(bool mitUnterbaugruppen)
         {
             foreach (var p in Positionen)
