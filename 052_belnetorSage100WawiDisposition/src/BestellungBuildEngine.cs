@@ -314,7 +314,7 @@ namespace belnetor.Sage100.Wawi.Disposition
 					DisponierenResultItem result = new DisponierenResultItem();
 					result.Benutzer = Man.Benutzer.Name;
 					result.Datum = DateTime.Now;
-					result.DispoTyp = DisponierenResultTyp.AblageBestellung;
+					result.DispoTyp = DisponierenResultTyp.Bestellung;
 					result.HauptId = belegInProzess.Handle.ToString();
 					result.Mandant = Man.Id;
 					DisponierenResults.Add(result);

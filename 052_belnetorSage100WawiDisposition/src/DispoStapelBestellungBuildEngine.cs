@@ -1,5 +1,6 @@
 using belnetor.Disposition;
 using belnetor.Disposition.Dispostapel;
+using DispostapelItem = belnetor.Disposition.Dispostapel.DispostapelItem;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
@@ -325,7 +326,7 @@ namespace belnetor.Sage100.Wawi.Disposition
                     {
                         Benutzer = _mandant.Benutzer.Name,
                         Datum = DateTime.Now,
-                        DispoTyp = DisponierenResultTyp.Disponieren,
+                        DispoTyp = DisponierenResultTyp.Bestellung,
                         HauptId = beleg.Handle.ToString(),
                         Mandant = _mandant.Id,
                         SessionId = _sessionId,

@@ -262,7 +262,7 @@ namespace belnetor.Sage100.Wawi.Disposition
                 {
                     Benutzer = Man.Benutzer.Name,
                     Datum = DateTime.Now,
-                    DispoTyp = DisponierenResultTyp.Stapel,
+                    DispoTyp = DisponierenResultTyp.Dispostapel,
                     HauptId = stapelItem.Value.Stapelkennung,
                     Mandant = Man.Id,
                 });

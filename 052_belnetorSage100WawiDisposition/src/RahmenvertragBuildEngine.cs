@@ -186,7 +186,7 @@ namespace belnetor.Sage100.Wawi.Disposition
                     {
                         Benutzer = Man.Benutzer.Name,
                         Datum = DateTime.Now,
-                        DispoTyp = belnetor.Disposition.DisponierenResultTyp.Rahmenvertrag,
+                        DispoTyp = belnetor.Disposition.DisponierenResultTyp.Rehmenvertrag,
                         HauptId = dispoItemRef.Id.ToString(),
                         Mandant = Man.Id
                     });

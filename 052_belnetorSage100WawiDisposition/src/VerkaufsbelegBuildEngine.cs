@@ -5,6 +5,7 @@ using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Rahmenvertrag;
 using belnetor.Sage100.Integration.Standort.Data;
 using belnetor.Shared.Data;
+using ArtikelItem = Renlarex.OfficeLine.Data.Entities.Main.ArtikelItem;
 using belnetor.Shared.Tools;
 using Renlarex.Base.Core.Collections;
 using Renlarex.Core.Tools;
