@@ -2,6 +2,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 using System;
 using System.Drawing.Printing;
+using Renlarex.OfficeLine.Engine;
 using belnetor.RENROZO;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Print;

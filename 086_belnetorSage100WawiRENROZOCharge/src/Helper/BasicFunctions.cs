@@ -1,4 +1,5 @@
 using belnetor.RENROZO.Chargen;
+using ChargeData = belnetor.RENROZO.Chargen.ChargeData;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using belnetor.Sage100.Integration.Data;
