@@ -18,23 +18,6 @@ BEGIN
     SELECT @Tan = Tan FROM abaSeriennummernTan WHERE Mandant = @Mandant AND [Key] = @Key
 END
 GO
-CREATE TABLE abaSeriennummernSperrgruende (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Mandant smallint NOT NULL,
-    Artikelnummer varchar(255) NOT NULL,
-    AuspraegungID int NOT NULL,
-    Seriennummer varchar(255) NOT NULL,
-    Sperrgrund int NOT NULL,
-    Bezeichnung varchar(255) NULL,
-    IstGesperrt smallint NULL,
-    GesperrtBearbeiter varchar(255) NULL,
-    GesperrtDatum datetime NULL,
-    FreigabeBearbeiter varchar(255) NULL,
-    FreigabeDatum datetime NULL,
-    Massnahme varchar(255) NULL,
-    Kommentar varchar(255) NULL
-)
-GO
 CREATE TABLE abaSeriennummernSonderfreigaben (
     Mandant smallint NOT NULL,
     Artikelnummer varchar(255) NOT NULL,

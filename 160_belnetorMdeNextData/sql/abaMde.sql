@@ -66,14 +66,23 @@ CREATE TABLE abaAnalysenMerkmale (
     Mandant smallint NOT NULL,
     MerkmalID int NOT NULL,
     Bezeichnung varchar(255) NULL,
+    MerkmalGruppe int NULL,
+    Testmethode varchar(255) NULL,
+    Aktiv smallint NULL,
     Nks smallint NULL,
     Type smallint NULL,
     Size int NULL,
     ComboBoxMode smallint NULL,
     ComboBoxSource varchar(255) NULL,
+    ComboBoxLimitToList smallint NULL,
     Nullable smallint NULL,
-    Aktiv smallint NULL,
-    [Timestamp] rowversion,
+    AnzeigeIndex int NULL,
+    MitProbenPalette smallint NULL,
+    MitProbenQuelle smallint NULL,
+    IstBewertungRelativ smallint NULL,
+    MDE smallint NULL,
+    MitBelegdruck smallint NULL,
+    [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, MerkmalID)
 )
 GO
@@ -82,6 +91,9 @@ CREATE TABLE abaArtikelAnalysenMerkmale (
     Mandant smallint NOT NULL,
     Artikelnummer varchar(255) NOT NULL,
     MerkmalID int NOT NULL,
+    Testmethode varchar(255) NULL,
+    AnalyseIntervall smallint NULL,
+    AnalyseIntervallCounter smallint NULL,
     SollwertNum decimal(21,8) NULL,
     ToleranzAbsolutMinNum decimal(21,8) NULL,
     ToleranzAbsolutMaxNum decimal(21,8) NULL,
@@ -91,12 +103,20 @@ CREATE TABLE abaArtikelAnalysenMerkmale (
     SollwertDate datetime NULL,
     ToleranzAbsolutMinDate datetime NULL,
     ToleranzAbsolutMaxDate datetime NULL,
+    Vererbbar smallint NULL,
     MDE smallint NULL,
+    MitBelegdruck smallint NULL,
     AuspraegungID int NOT NULL,
+    ArtMerkmal varchar(255) NULL,
+    Sollwert varchar(255) NULL,
+    ToleranzAbsolutMin varchar(255) NULL,
+    ToleranzAbsolutMax varchar(255) NULL,
+    AnalyseIntervallModus smallint NULL,
+    PflichtwertModus smallint NULL,
     AnzeigeIndex smallint NULL,
     Aktiv smallint NULL,
-    [Timestamp] rowversion,
-    PRIMARY KEY (Mandant, Artikelnummer, MerkmalID, AuspraegungID)
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, MerkmalID)
 )
 GO
 
@@ -1366,14 +1386,19 @@ CREATE TABLE abaTmpMDEIgnoreLagerBestand (
 )
 GO
 CREATE TABLE abaSeriennummernSperrgruende (
-    ID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
-    Mandant smallint NULL,
-    Artikelnummer varchar(255) NULL,
-    AuspraegungID int NULL,
-    Seriennummer varchar(255) NULL,
-    Sperrgrund varchar(255) NULL,
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    Seriennummer varchar(255) NOT NULL,
+    Sperrgrund int NOT NULL,
     Bezeichnung varchar(255) NULL,
     IstGesperrt smallint NULL,
-    GesperrtDatum datetime NULL
+    GesperrtBearbeiter varchar(255) NULL,
+    GesperrtDatum datetime NULL,
+    FreigabeBearbeiter varchar(255) NULL,
+    FreigabeDatum datetime NULL,
+    Massnahme varchar(255) NULL,
+    Kommentar varchar(255) NULL
 )
 GO
