@@ -6,6 +6,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
+using belnetor.OfficeLine.Wawi.abaTools;
 using belnetor.Sage100.Integration.Pps;
 
 using FA = Renlarex.OfficeLine.Pps.Fertigungsauftrag;
@@ -20,10 +21,14 @@ namespace belnetor.Sage100.Pps.Fremdfertigung
     {
         public static bool HatLizenzFremdfertigungErweitert(Mandant man, bool silentValidation, ApplicationStateInfo errors)
         {
-            return belnetor.Sage100.Integration.Security.LicValid(man, Constants.SecurityFremdfertigungErweitertAppId,
+            // the licence library (abaLicense) decides, as in the other modules' Security helpers
+            object addIn = null;
+            var licErrors = new LicErrorCollection();
+            var license = belnetor.Sage100.Integration.Security.GetLicense(man, Constants.SecurityFremdfertigungErweitertAppId,
                 Constants.SecurityFremdfertigungErweitertAppName, Constants.SecurityFremdfertigungErweitertRevision,
                 Constants.SecurityFremdfertigungErweitertSupportsClient, Constants.SecurityFremdfertigungErweitertSupportsLight,
                 silentValidation, errors);
+            return license != null && license.bValidate(ref addIn, silentValidation, ref licErrors);
         }
 
         /// <summary>
