@@ -2749,3 +2749,10 @@ ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint 
 GO
 ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
 GO
+-- 037 (reservations): inventory movement types, the receipt movement type of a document type
+ALTER TABLE ELBELORLagerbewegungsarten ADD Inventurbuchung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
+GO

@@ -70,7 +70,28 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
         public enum ReservierungDatenherkunftBestand
         {
             Artikel = 0,
-            Versandeinheiten = 1
+            Versandeinheiten = 1,
+            // further names of the item stock
+            Lagerbestand = Artikel,
+            Lagerplatzbestand = Artikel,
+            Menge = Artikel
+        }
+
+        /// <summary>
+        /// Kind of a stock row of the reservation info; the value becomes the type of the reservation made from it
+        /// (ReservierungenInfoList.ToReservierungenList): a sales order reservation.
+        /// </summary>
+        public enum ReservierungPosTyp : short
+        {
+            Artikel = (short)Renlarex.OfficeLine.Wawi.Tools.DispositionsTyp.Kundenauftrag
+        }
+
+        /// <summary>
+        /// Feedback kinds (ELBELORPpsRueckmeldungen.Typ) the reservations look at: the material report.
+        /// </summary>
+        public static class PSRueckmeldungsTyp
+        {
+            public const short Rueckmeldung = (short)Renlarex.OfficeLine.Pps.Tool.RueckmeldungArten.Material;
         }
     }
 }

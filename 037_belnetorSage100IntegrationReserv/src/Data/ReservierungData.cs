@@ -342,7 +342,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
         /// <param name="belId"></param>
         /// <param name="belPosId">Pos-Id oder 0 für alle Positionen</param>
         /// <param name="belPosStId">StID oder 0 für alle Lose</param>
-        public static void Delete(Mandant man, DispositionsTyp dispoType, int belId, int belPosId, int belPosStId)
+        public static void Delete(Mandant man, DispositionsTyp dispoType, int belId, int belPosId, int belPosStId = 0)
         {
             // Without a document or position nothing is deleted, which keeps an all-zero call from
             // matching unrelated rows.

@@ -40,7 +40,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             var sql = erfassungsArt == Erfassungsart.Einkauf ? "KHKEKBelegarten" : "KHKVKBelegarten";
             // Reads the reservation effect configured on the document type, from the purchase or
             // sales document type table depending on the entry type.
-            return (ReservierungWirkung)man.MainDevice.Lookup.GetInt16("USER_ReservierungWirkung", sql, $"Kennzeichen = {belegKennzeichen.ToSqlString()}");
+            return (ReservierungWirkung)man.MainDevice.Lookup.GetInt16("USER_ReservierungWirkung", sql, $"Kennzeichen = {SqlStrings.ToSqlString(belegKennzeichen)}");
         }
         /// <summary>
         /// Gets the wirkung.
@@ -132,7 +132,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             var sql = erfassungsArt == Erfassungsart.Einkauf ? "KHKEKBelegarten" : "KHKVKBelegarten";
             // Returns the entry mode configured on the document type. It is read from a separate
             // column from the effect.
-            return (ReservierungErfassungModus)man.MainDevice.Lookup.GetInt16("USER_ReservierungModusErfassung", sql, $"Kennzeichen = {belegKennzeichen.ToSqlString()}");
+            return (ReservierungErfassungModus)man.MainDevice.Lookup.GetInt16("USER_ReservierungModusErfassung", sql, $"Kennzeichen = {SqlStrings.ToSqlString(belegKennzeichen)}");
         }
         /// <summary>
         /// Gets the erfassung modus.
@@ -170,13 +170,13 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
 
             // A non-short-circuit & is used, so both lookups always run. The article is excluded
             // only if it is not stock-managed and is also not a variable bill of materials.
-            if (!man.MainDevice.GenericConnection.Lookup.GetBoolean("Lagerfuehrung", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {artikelnummer.ToSqlString()}") &
-                man.MainDevice.GenericConnection.Lookup.GetInt16("Stuecklistentyp", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {artikelnummer.ToSqlString()}") != (int) Stuecklistentyp.VariableStueckliste)
+            if (!man.MainDevice.GenericConnection.Lookup.GetBoolean("Lagerfuehrung", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {SqlStrings.ToSqlString(artikelnummer)}") &
+                man.MainDevice.GenericConnection.Lookup.GetInt16("Stuecklistentyp", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {SqlStrings.ToSqlString(artikelnummer)}") != (int) Stuecklistentyp.VariableStueckliste)
                 return false; //Nur Lagergeführte und variable Stücklisten
 
             // The mode is always read from the sales document types, which matches the sales-only
             // guard above.
-            var belegMitReservierung = (ReservierungModus)man.MainDevice.GenericConnection.Lookup.GetInt16("USER_ReservierungModus", "KHKVKBelegarten", "Kennzeichen = " + kennzeichen.ToSqlString());
+            var belegMitReservierung = (ReservierungModus)man.MainDevice.GenericConnection.Lookup.GetInt16("USER_ReservierungModus", "KHKVKBelegarten", "Kennzeichen = " + SqlStrings.ToSqlString(kennzeichen));
             switch (belegMitReservierung)
             {
                 case ReservierungModus.Keine:
@@ -189,16 +189,16 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
                 // consulted.
                 case ReservierungModus.Kundenbezogen:
                     //Reservierung je nach Kunde?
-                    return man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierung", "ELBELORKontokorrent", $"Mandant = {man.Id} AND Kto = {kto.ToSqlString()}");
+                    return man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierung", "ELBELORKontokorrent", $"Mandant = {man.Id} AND Kto = {SqlStrings.ToSqlString(kto)}");
                 case ReservierungModus.Artikelbezogen:
                     //Reservierung je nach Artikel?
-                    return man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierungVK", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {artikelnummer.ToSqlString()}");
+                    return man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierungVK", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {SqlStrings.ToSqlString(artikelnummer)}");
                 // Both the article flag and the customer flag must be set. The customer lookup is
                 // skipped once the article flag is false.
                 case ReservierungModus.ArtikelKundenbezogen:
                     //Reservierung je nach Artikel UND Kunde?
-                    return man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierungVK", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {artikelnummer.ToSqlString()}") &&
-                           man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierung", "ELBELORKontokorrent", $"Mandant = {man.Id} AND Kto = {kto.ToSqlString()}");
+                    return man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierungVK", "ELBELORArtikel", $"Mandant = {man.Id} AND Artikelnummer = {SqlStrings.ToSqlString(artikelnummer)}") &&
+                           man.MainDevice.GenericConnection.Lookup.GetBoolean("USER_MitReservierung", "ELBELORKontokorrent", $"Mandant = {man.Id} AND Kto = {SqlStrings.ToSqlString(kto)}");
             }
             // Reached for mode values outside the known cases. These are treated as no
             // reservation.

@@ -14,6 +14,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace belnetor.Sage100.Integration.Reservierung.Data
 {
+    using Reservierung = belnetor.Sage100.Integration.Reservierung.Items.Reservierung;
     public static class ReservierungDataPpsFa
     {
         public static void UpdateGeloescht(Mandant man, int belId, int belPosId, bool delete)

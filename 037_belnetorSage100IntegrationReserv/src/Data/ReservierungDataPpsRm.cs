@@ -16,6 +16,7 @@ using System.Linq;
 
 namespace belnetor.Sage100.Integration.Reservierung.Data
 {
+    using Reservierung = belnetor.Sage100.Integration.Reservierung.Items.Reservierung;
     public static class ReservierungDataPpsRm
     {
         /// <summary>
@@ -179,7 +180,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
 
             // An article that is not found does not stop processing here. Later code then gets a
             // null article item.
-            if (artikelItem != null && artikelItem.Chargenpflicht == (int)ChargenartikelTyp.KeineChargenverwaltung)
+            if (artikelItem != null && artikelItem.Chargenpflicht == (int)belnetor.Shared.FromSage.ArtikelChargenPflicht.KeinePflicht)
             {
                 return;
             }

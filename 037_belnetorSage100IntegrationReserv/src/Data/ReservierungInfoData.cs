@@ -56,11 +56,11 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             // The disposition types are passed to the queries as their short values, so only
             // reservations of these types count.
             types.ForEach(t => mitFremdreservierungAberSetzeunbekannt.Add((short)t));
-            if (artItem.Chargenpflicht == (short)ChargeStatus.ChargenpflichtUndVersandeinheit)
+            if (artItem.Chargenpflicht == (short)belnetor.Shared.FromSage.ArtikelChargenPflicht.MitBestand)
             {
                 var chargenReserved = GetChargenMengeReservierung(man, artItem.Artikelnummer, auspraegungId, null, (short)ReservierungWirkung.Bestandserhöhung, inputChargen, mitFremdreservierungAberSetzeunbekannt.ToArray());
                 var chargenUsed = GetChargenMengeReservierung(man, artItem.Artikelnummer, auspraegungId, null, (short)ReservierungWirkung.Bestandsreduzierung, inputChargen, mitFremdreservierungAberSetzeunbekannt.ToArray());
-                if (artItem.Chargenpflicht == (short)ChargeStatus.ChargenpflichtUndVersandeinheit)
+                if (artItem.Chargenpflicht == (short)belnetor.Shared.FromSage.ArtikelChargenPflicht.MitBestand)
                 {
                     // Example for one batch: reserved 10, used 3, 4 on exclusive bins gives 10 - 3
                     // - 4 = 3 added. If the result is 0 or below, the batch is skipped.
@@ -223,7 +223,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             var zeichenbestand = (ReservierungDatenherkunftBestand)ConversionHelper.ToInt16(man.PropertyManager.GetValue(250209339));
             // Rows are built per batch when the article needs batches and shipping units, or when
             // stock comes from shipping units and the article has any batch requirement.
-            bool chargen1 = (artikel.Chargenpflicht == (short)ChargeStatus.ChargenpflichtUndVersandeinheit || (zeichenbestand == ReservierungDatenherkunftBestand.Versandeinheiten && artikel.Chargenpflicht.GetValueOrDefault() != (short)ChargeStatus.Keine));
+            bool chargen1 = (artikel.Chargenpflicht == (short)belnetor.Shared.FromSage.ArtikelChargenPflicht.MitBestand || (zeichenbestand == ReservierungDatenherkunftBestand.Versandeinheiten && artikel.Chargenpflicht.GetValueOrDefault() != (short)belnetor.Shared.FromSage.ArtikelChargenPflicht.KeinePflicht));
             var mode = (ModusFarblicheDarstellungDatum)ConversionHelper.ToInt16(man.PropertyManager.GetValue(250209328));
             if (chargen1)
             {

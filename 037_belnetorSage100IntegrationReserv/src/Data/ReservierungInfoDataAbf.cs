@@ -20,6 +20,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
     using belnetor.Sage100.Integration.Reservierung.Helper;
     using System.Collections.Generic;
     using System.Linq;
+    using ArtikelMengen = belnetor.Shared.FromSage.ArtikelMengen;
 
     public static class ReservierungInfoDataAbf
     {

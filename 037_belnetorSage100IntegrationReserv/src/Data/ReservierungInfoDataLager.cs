@@ -58,17 +58,17 @@ public static class ReservierungInfoDataLager
 
         // The setting is negated: when it is off, only stock on storage locations counts, and
         // bookings from a blocked store pass unchecked.
-        var onlyOnLager = !man.PropertyManager.GetValue((int)AbfEingabefelder.S100ReservierungMengenLesebefehlKreatePicklistFromSollMitPruefungNurAuf26).ToBoolean();
+        var onlyOnLager = !man.PropertyManager.GetValue(Const.ReservierungKonstanten.MandantenEigenschaften.BeruecksichtigungGesperrteLagerVk).ToBoolean();
         // A missing source location is treated as 0 here.
         if (onlyOnLager && LagerData.IstSperrlager(man, herkunftslagerplatzId.GetValueOrDefault())) return true;
 
         // The configured stock source picks either plain stock or shipping-unit stock; both
         // branches pass the same batch filter.
-        ReservierungDatenherkunftBestand datenherkunftBestand = (ReservierungDatenherkunftBestand)man.PropertyManager.GetValue((int)AbfEingabefelder.S100ReservierungLagerReservierungBestand).ToInt16();
+        ReservierungDatenherkunftBestand datenherkunftBestand = (ReservierungDatenherkunftBestand)man.PropertyManager.GetValue(Const.ReservierungKonstanten.MandantenEigenschaften.DatenherkunftBestand).ToInt16();
 
         var bestand = datenherkunftBestand == ReservierungDatenherkunftBestand.Lagerbestand
-            ? LagerbestandData.GetChargeBestand(man, artItem, auspraegungId, charge, onlyOnLager: onlyOnLager)
-            : LagerbestandData.GetVersandeinheitenChargeBestand(man, artItem, auspraegungId, charge, onlyOnLager: onlyOnLager);
+            ? LagerbestandData.GetChargeBestand(man, artItem, auspraegungId, charge, null, null, onlyOnLager)
+            : LagerbestandData.GetVersandeinheitenChargeBestand(man, artItem, auspraegungId, charge, null, null, onlyOnLager);
 
         var reservationInfos = ReservierungInfoData.GetReservierungInfo(man, artItem, auspraegungId, bestand, charge);
 
@@ -119,14 +119,14 @@ public static class ReservierungInfoDataLager
     {
         //                 Lagerplatzbuchung.Menge < reserviert - bestand
         // oder Lager ist ein Sperrlager
-        var onlyOnLager = !man.PropertyManager.GetValue((int)AbfEingabefelder.S100ReservierungMengenLesebefehlKreatePicklistFromSollMitPruefungNurAuf26).ToBoolean();
+        var onlyOnLager = !man.PropertyManager.GetValue(Const.ReservierungKonstanten.MandantenEigenschaften.BeruecksichtigungGesperrteLagerVk).ToBoolean();
         if (onlyOnLager && LagerData.IstSperrlager(man, herkunftslagerplatzId.GetValueOrDefault())) return true;
 
-        ReservierungDatenherkunftBestand datenherkunftBestand = (ReservierungDatenherkunftBestand)man.PropertyManager.GetValue((int)AbfEingabefelder.S100ReservierungLagerReservierungBestand).ToInt16();
+        ReservierungDatenherkunftBestand datenherkunftBestand = (ReservierungDatenherkunftBestand)man.PropertyManager.GetValue(Const.ReservierungKonstanten.MandantenEigenschaften.DatenherkunftBestand).ToInt16();
 
         var bestand = datenherkunftBestand == ReservierungDatenherkunftBestand.Lagerbestand
-            ? LagerbestandData.GetLagerBestand(man, artItem, auspraegungId, onlyOnLager: onlyOnLager)
-            : LagerbestandData.GetVersandeinheitenBestand(man, artItem, auspraegungId, onlyOnLager: onlyOnLager);
+            ? LagerbestandData.GetLagerBestand(man, artItem, auspraegungId, null, null, onlyOnLager)
+            : LagerbestandData.GetVersandeinheitenBestand(man, artItem, auspraegungId, null, null, onlyOnLager);
 
         var reservationInfos = ReservierungInfoData.GetReservierungInfo(man, artItem, auspraegungId, null, bestand);
 

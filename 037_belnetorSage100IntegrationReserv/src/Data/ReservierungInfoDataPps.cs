@@ -33,13 +33,13 @@ public static class ReservierungInfoDataPps
         int auspr = belPos.AuspraegungsHandle;
 
         // Lagerbestand
-        var onlyOnLager = !man.PropertyManager.GetValue((int)AbfEingabefelder.S100ReservierungMengenLesebehlPpsMitAllenLagerorten).ToBoolean();
+        var onlyOnLager = !man.PropertyManager.GetValue(Const.ReservierungKonstanten.MandantenEigenschaften.BeruecksichtigungGesperrteLagerPps).ToBoolean();
         var lagerOrte = ReservierungData.GetLagerOrte(man, DispositionsTyp.produktion, onlyOnLager);
-        ReservierungDatenherkunftBestand datenherkunftBestand = (ReservierungDatenherkunftBestand)man.PropertyManager.GetValue((int)AbfEingabefelder.S100ReservierungLagerReservierungBestand).ToInt16();
+        ReservierungDatenherkunftBestand datenherkunftBestand = (ReservierungDatenherkunftBestand)man.PropertyManager.GetValue(Const.ReservierungKonstanten.MandantenEigenschaften.DatenherkunftBestand).ToInt16();
 
         var bestand = datenherkunftBestand == ReservierungDatenherkunftBestand.Lagerbestand
-            ? LagerbestandData.GetLagerBestand(man, artItem, auspr, null, lagerOrte: lagerOrte, onlyOnLager: onlyOnLager)
-            : LagerbestandData.GetVersandeinheitenBestand(man, artItem, auspr, null, lagerOrte: lagerOrte, onlyOnLager: onlyOnLager);
+            ? LagerbestandData.GetLagerBestand(man, artItem, auspr, null, lagerOrte, onlyOnLager)
+            : LagerbestandData.GetVersandeinheitenBestand(man, artItem, auspr, null, lagerOrte, onlyOnLager);
 
         // Zukünftiger Chargen EK/PPS
         bestand.AddRange(ZukunftigerLagerBestandData.GetExpectedChargenEk(man, artItem, auspr, beleg.SollStarttermin));
@@ -75,7 +75,7 @@ public static class ReservierungInfoDataPps
             onlyOn = new short[] { 70, 80 };
 
         // Reservierbar
-        var reservationInfos = ReservierungInfoData.GetReservierungInfo(man, artItem, auspr, bestand, charges.Distinct().ToArray(), onlyOnLager: onlyOn);
+        var reservationInfos = ReservierungInfoData.GetReservierungInfo(man, artItem, auspr, bestand, charges.Distinct().ToArray(), onlyOn);
         reservationInfos.AddRange(ReservierungInfoData.GetReservierungInfoVEs(man, artItem, auspr, reservationInfos, charges.Distinct().ToArray(), onlyOn, beleg.BelegHandle, belPos.BelegPositionsHandle));
 
         // Merge mit vorhandenen Reservierungen

@@ -26,6 +26,7 @@ using belnetor.Sage100.Integration.Lager;
 
 namespace belnetor.Sage100.Integration.Reservierung.Helper
 {
+    using DataSchemaHelper = belnetor.Shared.Data.Data.DataSchemaHelper;
     public class ReservierungValidator
     {
         

@@ -459,7 +459,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         /// <param name="belPos"></param>
         /// <param name="load">true ... Reservierungen von 'Laden', false ... Reservierungen von 'Erfassen'</param>
         /// <returns></returns>
-        public static bool HatReservierungenPps(FaBelegPosition belPos, bool load)
+        public static bool HatReservierungenPps(FaBelegPosition belPos, bool load = false)
         {
             var loadParName = "belnetorReservierungen";
             if (load) loadParName = "belnetorReservierungenLoaded";
@@ -478,7 +478,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         /// <param name="rm"></param>
         /// <param name="load">true ... Reservierungen von 'Laden', false ... Reservierungen von 'Erfassen'</param>
         /// <returns></returns>
-        public static bool HatReservierungenPps(Rueckmeldung rm, bool load)
+        public static bool HatReservierungenPps(this Rueckmeldung rm, bool load = false)
         {
             // Rueckmeldung is the only type here whose bag is created on demand before reading.
             if (rm.GarritixProperties == null) rm.GarritixProperties = new ParameterBag();
@@ -581,7 +581,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
             }
         }
 
-        public static ReservierungenList GetReservierungenPps(FaBelegPosition belPos, bool load)
+        public static ReservierungenList GetReservierungenPps(FaBelegPosition belPos, bool load = false)
         {
             var loadParName = "belnetorReservierungen";
             if (load) loadParName = "belnetorReservierungenLoaded";
@@ -593,7 +593,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
             return null;
         }
 
-        public static ReservierungenList GetReservierungenPps(Rueckmeldung rm, bool load)
+        public static ReservierungenList GetReservierungenPps(this Rueckmeldung rm, bool load = false)
         {
             if (rm.GarritixProperties == null) rm.GarritixProperties = new ParameterBag();
             var loadParName = "belnetorReservierungen";
@@ -606,7 +606,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
             return null;
         }
 
-        public static void SetReservierungenPps(FaBelegPosition belPos, ReservierungenList reservierungen, bool load)
+        public static void SetReservierungenPps(FaBelegPosition belPos, ReservierungenList reservierungen, bool load = false)
         {
             var loadParName = "belnetorReservierungen";
             if (load) loadParName = "belnetorReservierungenLoaded";
@@ -614,7 +614,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
             belPos.GARRITIXProperties.ObjectValues[loadParName] = reservierungen;
         }
 
-        public static void SetReservierungenPps(Rueckmeldung rm, ReservierungenList reservierungen, bool load)
+        public static void SetReservierungenPps(this Rueckmeldung rm, ReservierungenList reservierungen, bool load = false)
         {
             if (rm.GarritixProperties == null) rm.GarritixProperties = new ParameterBag();
             var loadParName = "belnetorReservierungen";
@@ -936,7 +936,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         /// "MA" and only when the combined batch text and transfer setting is on. RTF handling is
         /// not needed here.
         /// </summary>
-        public static void SetChargenInfotextPps(Mandant man, FaBeleg faBeleg, FaBelegPosition pos, bool useReservierungInfo)
+        public static void SetChargenInfotextPps(Mandant man, FaBeleg faBeleg, FaBelegPosition pos, bool useReservierungInfo = false)
         {
             try
             {

@@ -7,6 +7,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System;
 using System.Collections.Generic;
+using FromSage = belnetor.Shared.FromSage;
 
 namespace belnetor.Sage100.Integration.Reservierung.Items;
 

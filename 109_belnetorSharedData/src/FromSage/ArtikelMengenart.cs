@@ -39,6 +39,13 @@ namespace belnetor.Shared.FromSage
         Lagermaßeinheit = Lagermenge,
         Nichts = Undefined,
         Artikelmengeart_Unbekannt = Undefined,
-        Artikelmengeart_Verpackungseinheit = Verpackungsmenge
+        Artikelmengeart_Verpackungseinheit = Verpackungsmenge,
+        // names of the reservations (037), which keep their quantities in the stock unit
+        Standard = Lagermenge,
+        Erfassung = Lagermenge,
+        LagerVKPreis = Lagermenge,
+        Lagerplaetze = Lagermenge,
+        Versand = Lagermenge,
+        BasisMenge = Basismenge
     }
 }

@@ -24,6 +24,8 @@ namespace belnetor.Shared
         Sonderfreigegeben = Sonderfreigabe,
         kSonderfreigabe = Sonderfreigabe,
         Warned = 5,
+        // the reservations (037) show this state as "S" beside the special release
+        Retourniert = Sonderfreigabe,
         // a pallet without batches and serial numbers (026): the release does not apply
         Unimportant = 6
     }

@@ -184,8 +184,22 @@ namespace belnetor.Shared
         public override int GetHashCode() => (Seriennummer ?? "").ToLowerInvariant().GetHashCode();
     }
 
-    public class ChargePositionItemCollection : List<ChargePositionItem>
+    /// <summary>The batches of a quantity, keyed by the batch number in lower case (037 looks them up and removes them by it).</summary>
+    public class ChargePositionItemCollection : System.Collections.ObjectModel.KeyedCollection<string, ChargePositionItem>
     {
+        protected override string GetKeyForItem(ChargePositionItem item) => item.Charge?.ToLower();
+
+        public void AddRange(IEnumerable<ChargePositionItem> items) { foreach (var item in items) Add(item); }
+
+        public void ForEach(Action<ChargePositionItem> action) { foreach (var item in this.ToList()) action(item); }
+
+        public int RemoveAll(Predicate<ChargePositionItem> match)
+        {
+            var removed = this.Where(c => match(c)).ToList();
+            foreach (var item in removed) Remove(item);
+            return removed.Count;
+        }
+
         public ChargePositionItem Find(string charge) => this.FirstOrDefault(c => string.Equals(c.Charge, charge, StringComparison.OrdinalIgnoreCase));
 
         /// <summary>Adds the quantity to the batch of the same number, or the batch itself when it is new.</summary>

@@ -12,6 +12,57 @@ namespace Renlarex.Core.Tools
 
         public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);
 
+        /// <summary>Plain text as an RTF document in the given font (Arial when null) and point size; lines become paragraphs.</summary>
+        public static string PlainTextToRtf(string text, string fontName, int fontSize)
+        {
+            var body = new System.Text.StringBuilder();
+            foreach (var c in (text ?? string.Empty).Replace("\r\n", "\n"))
+            {
+                if (c == '\\' || c == '{' || c == '}') body.Append('\\').Append(c);
+                else if (c == '\n') body.Append("\\par ");
+                else if (c > 127) body.Append("\\u").Append((int)c).Append('?');
+                else body.Append(c);
+            }
+            return "{\\rtf1\\ansi\\deff0{\\fonttbl{\\f0 " + (fontName ?? "Arial") + ";}}\\fs" + fontSize * 2 + " " + body + "}";
+        }
+
+        /// <summary>The text of an RTF document: paragraphs become lines, font/colour tables and control words are dropped.</summary>
+        public static string RtfToPlainText(string rtf)
+        {
+            if (string.IsNullOrEmpty(rtf)) return string.Empty;
+            var text = new System.Text.StringBuilder();
+            int depth = 0, skipDepth = int.MaxValue;
+            for (int i = 0; i < rtf.Length; i++)
+            {
+                char c = rtf[i];
+                if (c == '{') { depth++; if (skipDepth == int.MaxValue && i + 2 < rtf.Length && rtf[i + 1] == '\\' && (rtf.IndexOf("\\fonttbl", i, StringComparison.Ordinal) == i + 1 || rtf.IndexOf("\\colortbl", i, StringComparison.Ordinal) == i + 1 || rtf[i + 2] == '*')) skipDepth = depth; continue; }
+                if (c == '}') { if (depth == skipDepth) skipDepth = int.MaxValue; depth--; continue; }
+                if (c == '\r' || c == '\n') continue;
+                if (c == '\\' && i + 1 < rtf.Length)
+                {
+                    char n = rtf[i + 1];
+                    if (n == '\\' || n == '{' || n == '}') { if (depth < skipDepth) text.Append(n); i++; continue; }
+                    int j = i + 1;
+                    while (j < rtf.Length && char.IsLetter(rtf[j])) j++;
+                    string word = rtf.Substring(i + 1, j - i - 1);
+                    int k = j;
+                    if (k < rtf.Length && (rtf[k] == '-' || char.IsDigit(rtf[k]))) { k++; while (k < rtf.Length && char.IsDigit(rtf[k])) k++; }
+                    string arg = rtf.Substring(j, k - j);
+                    if (k < rtf.Length && rtf[k] == ' ') k++;
+                    if (depth < skipDepth)
+                    {
+                        if (word == "par" || word == "line") text.Append(Environment.NewLine);
+                        else if (word == "tab") text.Append('\t');
+                        else if (word == "u" && arg.Length > 0) { text.Append((char)int.Parse(arg, CultureInfo.InvariantCulture)); if (k < rtf.Length && rtf[k] == '?') k++; }
+                    }
+                    i = k - 1;
+                    continue;
+                }
+                if (depth < skipDepth) text.Append(c);
+            }
+            return text.ToString().TrimEnd();
+        }
+
         public static bool ToBoolean(object value)
         {
             if (IsEmpty(value)) return false;

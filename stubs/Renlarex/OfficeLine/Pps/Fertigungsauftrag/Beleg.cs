@@ -20,6 +20,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public bool IstEingelastet { get; set; }
 
         public int BelegHandle { get; set; }
+        /// <summary>The handle of an order not saved yet.</summary>
+        public int BelegHandleIntern { get; set; }
+        /// <summary>The handles of the positions removed since loading, as a list of the expression parser (Expression.Count/Parse).</summary>
+        public string PositionenDeleted { get; set; }
         public int StrukturHandle { get; set; }
         public string Artikelnummer { get; set; } = string.Empty;
         public int AuspraegungsHandle { get; set; }
@@ -52,7 +56,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public short Belegjahr { get; set; }
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
 
         public void Initialize()
         {

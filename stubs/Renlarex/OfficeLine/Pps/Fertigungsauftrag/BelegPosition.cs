@@ -40,6 +40,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }
+        /// <summary>The handle of a position not saved yet.</summary>
+        public int BelegPositionsHandleIntern { get; set; }
         public short Position { get; set; }
         /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
         public string RessourceTyp { get; set; } = string.Empty;
@@ -62,7 +64,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal Leistungsgrad { get; set; }
         public bool IstAktiv { get; set; } = true;
         public List<ArbeitsgangPosition> ArbeitsgangPositionen { get; } = new List<ArbeitsgangPosition>();
-        public Renlarex.OfficeLine.Shared.ParameterBag GARRITIXProperties { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
+        public Renlarex.OfficeLine.Shared.ParameterBag GARRITIXProperties { get; set; } = new Renlarex.OfficeLine.Shared.ParameterBag();
         /// <summary>Loss kind ("%" for a rate) and loss of the position.</summary>
         public string Schwundart { get; set; } = string.Empty;
         public decimal Schwund { get; set; }

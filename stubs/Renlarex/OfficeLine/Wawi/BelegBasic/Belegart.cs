@@ -14,6 +14,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         public bool FibuUebergabe { get; set; }
         public short VKProjekt { get; set; }
         public bool Lagerbuchung { get; set; }
+        /// <summary>The stock movement type of the document type's receipts.</summary>
+        public string LagerbewegungsartPositiv { get; set; }
         public short LagerbuchungWirkung { get; set; }
         public short GleichgewichtsStatistik { get; set; }
         public bool GleichgewichtsStatistikBestellt { get; set; }

@@ -61,6 +61,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
                         VKProjekt = Short(r, "Projekt"),
                         Lagerbuchung = Flag(r, "Lagerbuchung"),
                         LagerbuchungWirkung = Short(r, "LagerbuchungWirkung"),
+                        LagerbewegungsartPositiv = Text(r, "LagerbewegungsartPositiv"),
                         GleichgewichtsStatistik = Short(r, "GG"),
                         GleichgewichtsStatistikBestellt = Flag(r, "GGBestellt"),
                         GleichgewichtsStatistikBestelltWirkung = Short(r, "GGBestelltWirkung"),

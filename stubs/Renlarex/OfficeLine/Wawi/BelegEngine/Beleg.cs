@@ -176,7 +176,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegStaffelrabattCollection Staffelrabatte { get; set; } = new BelegStaffelrabattCollection();
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         /// <summary>Saved positions removed from the document (deleted on save).</summary>
         public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();

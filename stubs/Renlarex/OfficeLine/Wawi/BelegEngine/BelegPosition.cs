@@ -46,6 +46,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Langtext { get; set; }
         public string LangtextHtml { get; set; }
         public string LangtextRtf { get; set; }
+        public bool LangtextIstRichtext { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
@@ -148,7 +149,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             RahmenvertragPositionsHandle = rahmenvertragHandle;
             return true;
         }
-        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;

@@ -29,7 +29,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Stuecklistentyp Stuecklistentyp { get; set; }
         public LagerPositionCollection Lagerplatz { get; set; }
         public BelegStuecklisteCollection Stuecklisten { get; set; }
-        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public Renlarex.OfficeLine.Wawi.Tools.Artikelart Artikelart { get; set; }
         public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; set; } = new Renlarex.OfficeLine.Shared.ParameterBag();
         public string Bezeichnung1 { get; set; } = string.Empty;

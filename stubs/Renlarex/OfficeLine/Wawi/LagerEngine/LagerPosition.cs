@@ -8,6 +8,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         /// <summary>The stock row (ELBELORLagerplatzbestaende.BestandsID).</summary>
         public int BestandsHandle { get; set; }
         public string Kurzbezeichnung { get; set; } = string.Empty;
+        public string Mengeneinheit { get; set; }
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
         public string Text { get; set; } = string.Empty;

@@ -30,12 +30,14 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 Wirkung = _man.MainDevice.Lookup.GetInt16("Bestandswirkung", "ELBELORLagerbewegungsarten", where);
                 Bezeichnung = _man.MainDevice.Lookup.GetString("Bezeichnung", "ELBELORLagerbewegungsarten", where);
                 Existiert = _man.MainDevice.Lookup.RowExists("Bewegungsart", "ELBELORLagerbewegungsarten", where);
+                IstInventurbuchung = _man.MainDevice.Lookup.GetInt16("Inventurbuchung", "ELBELORLagerbewegungsarten", where) != 0;
             }
         }
 
         public string Bezeichnung { get; private set; }
         public short Wirkung { get; private set; }
         public bool Existiert { get; private set; }
+        public bool IstInventurbuchung { get; private set; }
         public bool IstZugang => Wirkung > 0;
         public bool IstAbgang => Wirkung < 0;
         public bool IstUmbuchung => Existiert && Wirkung == 0;

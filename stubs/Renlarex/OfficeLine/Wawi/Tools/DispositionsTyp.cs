@@ -1,5 +1,13 @@
 // Stand-in for the Renlarex host: the kind of a disposition line (Renlarex.OfficeLine.Wawi.Tools.DispositionsTyp).
 namespace Renlarex.OfficeLine.Wawi.Tools
 {
-    public enum DispositionsTyp { Reservierung = 1, Bestelldisposition = 2, Fertigungsauftrag = 80 }
+    public enum DispositionsTyp
+    {
+        Reservierung = 1, Bestelldisposition = 2, Fertigungsauftrag = 80,
+        // the kinds of reservation that 037 keeps (sales order, production order, purchase order, feedback, planning, picking)
+        Kundenauftrag = 3, Vk = Kundenauftrag, Abfall = Kundenauftrag, AktiverAuftrag = Kundenauftrag, Automatisch = Kundenauftrag,
+        Fertigung = Fertigungsauftrag, produktion = Fertigungsauftrag, Prod = Fertigungsauftrag,
+        Bestellung = Bestelldisposition, AktEinkAuftrag = Bestelldisposition,
+        PpsRueckmeldung = 81, Disposition = 82, Verkaufskommissionierung = 83, Lagerentnahme = 84
+    }
 }

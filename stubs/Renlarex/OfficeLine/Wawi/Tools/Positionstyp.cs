@@ -33,6 +33,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Stueckliste = Stkl,
         // names of the packaging regulation (104)
         Endsummenartikel = 20,
-        TauschgeraetLagerfaehig = 21
+        TauschgeraetLagerfaehig = 21,
+        // names of the reservations (037): delivered article, free article, resource of a production order
+        Lieferartikel = Artikel,
+        Frei = 22,
+        Ressource = 23
     }
 }

@@ -15,6 +15,12 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Handelsstueckliste = Handelstückliste,
         OptionalZwangsweise = 4,
         StRzGeliefert = 5,
-        StRzDynGeliefert = 6
+        StRzDynGeliefert = 6,
+        // names of the reservations (037): bills with own component lines, the resolving bill, and the last kind
+        // handled as a single line
+        Eigenstueckliste = Stueckliste,
+        VariableStueckliste = Stueckliste,
+        Auflosung = Makrostückliste,
+        Continue = Handelstückliste
     }
 }
