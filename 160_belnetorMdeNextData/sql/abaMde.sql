@@ -1349,7 +1349,11 @@ CREATE TABLE abaReservierungen (
     IstTemporaer smallint NULL,
     ErstelltDatum datetime NULL,
     ErfassungsID int NULL,
-    ErfassungsIdSub int NULL
+    ErfassungsIdSub int NULL,
+    -- columns the reservations (037) keep
+    ErfassungsKey varchar(255) NULL,
+    Liefertermin datetime NULL,
+    [Timestamp] rowversion
 )
 GO
 

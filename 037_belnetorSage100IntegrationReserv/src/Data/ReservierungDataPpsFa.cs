@@ -19,7 +19,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
     {
         public static void UpdateGeloescht(Mandant man, int belId, int belPosId, bool delete)
         {
-            var sql = @"UPDATE obvetorReservierungen Set IstGeloescht = @IstGeloescht WHERE Mandant = @Mandant AND BelId = @BelId AND Type IN @Types";
+            var sql = @"UPDATE abaReservierungen Set IstGeloescht = @IstGeloescht WHERE Mandant = @Mandant AND BelId = @BelId AND Type IN @Types";
             // A belPosId of 0 or less leaves out the line filter, so every type 70/80 record of
             // the document is flagged.
             if (belPosId > 0) sql += " AND BelPosId = @BelPosId";
@@ -33,7 +33,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             // A belId of 0 would match records that have no document, so the call does nothing.
             if (belId == 0)
                 return;
-            var sql = @"DELETE FROM obvetorReservierungen WHERE Mandant = @Mandant AND BelId = @BelId AND Type IN @Types";
+            var sql = @"DELETE FROM abaReservierungen WHERE Mandant = @Mandant AND BelId = @BelId AND Type IN @Types";
             // A belPosId of 0 or less leaves out the line filter, so every type 70/80 record of
             // the document is deleted.
             if (belPosId > 0) sql += " AND BelPosId = @BelPosId";
@@ -45,9 +45,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
         {
             if (belId == 0)
                 return;
-            var sql = "DELETE FROM obvetorReservierungen WHERE Mandant = @Mandant AND BelId = @BelId AND Type IN @Types";
+            var sql = "DELETE FROM abaReservierungen WHERE Mandant = @Mandant AND BelId = @BelId AND Type IN @Types";
             sql += " AND (NOT EXISTS " + "(SELECT 1 FROM ELBELORPpsFaBelegePositionen";
-            sql += " WHERE ELBELORPpsFaBelegePositionen.Mandant = obvetorReservierungen.Mandant AND ELBELORPpsFaBelegePositionen.BelID = obvetorReservierungen.BelID AND ELBELORPpsFaBelegePositionen.BelPosID = obvetorReservierungen.BelPosID ";
+            sql += " WHERE ELBELORPpsFaBelegePositionen.Mandant = abaReservierungen.Mandant AND ELBELORPpsFaBelegePositionen.BelID = abaReservierungen.BelID AND ELBELORPpsFaBelegePositionen.BelPosID = abaReservierungen.BelPosID ";
             sql += " ))";
             var prm = new { Mandant = man.Id, BelId = belId, Types = new[] { 70, 80 } };
             GenericDeviceDapper.Execute(man.MainDevice, sql, prm);

@@ -4,10 +4,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
     public enum DispositionsTyp
     {
         Reservierung = 1, Bestelldisposition = 2, Fertigungsauftrag = 80,
-        // the kinds of reservation that 037 keeps (sales order, production order, purchase order, feedback, planning, picking)
+        // the kinds of reservation that 037 keeps (sales order, production order and its stock withdrawal 70/80, purchase
+        // order, feedback, planning, picking)
         Kundenauftrag = 3, Vk = Kundenauftrag, Abfall = Kundenauftrag, AktiverAuftrag = Kundenauftrag, Automatisch = Kundenauftrag,
         Fertigung = Fertigungsauftrag, produktion = Fertigungsauftrag, Prod = Fertigungsauftrag,
         Bestellung = Bestelldisposition, AktEinkAuftrag = Bestelldisposition,
-        PpsRueckmeldung = 81, Disposition = 82, Verkaufskommissionierung = 83, Lagerentnahme = 84
+        PpsRueckmeldung = 81, Disposition = 82, Verkaufskommissionierung = 83, Lagerentnahme = 70
     }
 }

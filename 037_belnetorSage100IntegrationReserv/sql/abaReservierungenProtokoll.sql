@@ -1,0 +1,38 @@
+-- 037 (reservations): the change log of abaReservierungen (ReservierungProtokollData), written when company property
+-- 250209330 (Aenderungsprotokoll) is on: the reservation's columns, and who changed it when and how (I/U/D).
+CREATE TABLE abaReservierungenProtokoll (
+    ID INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ReservierungsID int NULL,
+    Mandant smallint NULL,
+    Type smallint NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    BelPosStID int NULL,
+    PlatzID int NULL,
+    VorPosID int NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    MengeLager decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    ReservierungWirkung smallint NULL,
+    Ablaufdatum datetime NULL,
+    Charge varchar(255) NULL,
+    Versandeinheit bigint NULL,
+    Belegjahr smallint NULL,
+    StID int NULL,
+    IstGeloescht smallint NULL,
+    IstTemporaer smallint NULL,
+    ErfassungsKey varchar(255) NULL,
+    MdeBelID bigint NULL,
+    MdeBelPosID int NULL,
+    ErstelltDatum datetime NULL,
+    StatusDatum datetime NULL,
+    StatusBenutzer varchar(255) NULL,
+    Liefertermin datetime NULL,
+    AenderungsDatum datetime NULL,
+    AenderungBenutzer varchar(255) NULL,
+    AenderungsTyp varchar(1) NULL,
+    Geloescht smallint NULL,
+    [Timestamp] rowversion
+)
+GO
