@@ -30,7 +30,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			/// </summary>
 			ByBelegart = -1,
 			Manuell = 0,
-			Automatisch = 1
+			Automatisch = 1,
+			// the name the capture (043) gives the mode left open
+			Undefined = ByBelegart
 		}
 
 		public enum ReservierungModus
@@ -54,7 +56,10 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			KeineAberUebernahmeAusRefBeleg = 2,
 			// the names the data classes use for the stock effects
 			Bestandsreduzierung = Negativ,
-			Bestandserhöhung = Positiv
+			Bestandserhöhung = Positiv,
+			// the names of the capture (043): no effect, and the effect its sorting leaves out
+			None = Keine,
+			Ignoriert = 3
 		}
 
         public enum SecurityApps : int

@@ -1,14 +1,12 @@
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Telrirel;
-using belnetor.Sage100.Integration.ArtikelSets;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Erfassungen.VorgangspositionId;
 using belnetor.Sage100.Integration.Reservierung.Const;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using belnetor.Sage100.Integration.Reservierung.Helper;
 using belnetor.Sage100.Integration.Reservierung.Items;
-using belnetor.Sage100.Integration.Tools;
+using static belnetor.Sage100.Integration.Tools;
 using belnetor.Shared.Data;
 using belnetor.Shared.Data.Data;
 using Renlarex.Core.Tools;
@@ -22,6 +20,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 
 namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
 {

@@ -5,7 +5,7 @@ using System.Linq;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using belnetor.Sage100.Integration.Reservierung.Helper;
 using belnetor.Sage100.Integration.Reservierung.Items;

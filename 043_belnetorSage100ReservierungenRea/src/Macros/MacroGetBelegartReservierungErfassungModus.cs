@@ -1,6 +1,6 @@
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroExtensions;

@@ -1,4 +1,3 @@
-using belnetor.Sage100.Integration.Telrirel.Customizing;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using belnetor.Shared.FromSage;

@@ -1,6 +1,5 @@
-using belnetor.Sage100.Integration.Telrirel.Customizing;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using belnetor.Shared.FromSage;
 using Renlarex.Core.Tools;

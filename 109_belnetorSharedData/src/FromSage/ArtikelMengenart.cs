@@ -46,6 +46,7 @@ namespace belnetor.Shared.FromSage
         LagerVKPreis = Lagermenge,
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
-        BasisMenge = Basismenge
+        BasisMenge = Basismenge,
+        UZ = Lagermenge
     }
 }

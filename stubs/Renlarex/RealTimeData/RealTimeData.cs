@@ -69,6 +69,7 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
+        public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
     }

@@ -9,6 +9,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Kundenauftrag = 3, Vk = Kundenauftrag, Abfall = Kundenauftrag, AktiverAuftrag = Kundenauftrag, Automatisch = Kundenauftrag,
         Fertigung = Fertigungsauftrag, produktion = Fertigungsauftrag, Prod = Fertigungsauftrag,
         Bestellung = Bestelldisposition, AktEinkAuftrag = Bestelldisposition,
-        PpsRueckmeldung = 81, Disposition = 82, Verkaufskommissionierung = 83, Lagerentnahme = 70
+        PpsRueckmeldung = 81, Disposition = 82, Verkaufskommissionierung = 83, Lagerentnahme = 70,
+        // demand and stock lines (043)
+        Bedarf = 85, Bestand = 86
     }
 }

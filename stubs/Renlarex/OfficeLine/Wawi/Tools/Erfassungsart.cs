@@ -27,5 +27,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Wareneingangsbeleg = Einkauf,
         Lieferschein = Verkauf,
         InternerLieferschein = Verkauf,
+        // the sales captures the reservations (043) name
+        Auftrag = Verkauf,
+        Angebot = Verkauf,
+        AbfAuftrag = Verkauf,
     }
 }

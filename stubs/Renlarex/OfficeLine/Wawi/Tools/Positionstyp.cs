@@ -37,6 +37,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the reservations (037): delivered article, free article, resource of a production order
         Lieferartikel = Artikel,
         Frei = 22,
-        Ressource = 23
+        Ressource = 23,
+        // names of the reservation capture (043): material, working time and service positions
+        Material = 24,
+        Arbeitszeit = 25,
+        Serviceposition = 26
     }
 }

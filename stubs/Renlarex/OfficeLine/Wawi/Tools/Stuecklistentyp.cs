@@ -21,6 +21,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eigenstueckliste = Stueckliste,
         VariableStueckliste = Stueckliste,
         Auflosung = Makrostückliste,
-        Continue = Handelstückliste
+        Continue = Handelstückliste,
+        // names of the reservation capture (043): variant and kit bills reserve per component
+        Variante = Stueckliste,
+        Baukasten = Stueckliste
     }
 }
