@@ -786,7 +786,7 @@ Label1:
 
     Private Function ArtikelExists(ByVal man As Mandant, _
                         ByVal verleihbuchung As Verleihbuchung, _
-                        ByVal verleihfuehrung As Boolean) As Boolean
+                        ByRef verleihfuehrung As Boolean) As Boolean
         ' Reads the serial, batch and lot duty of the article into verleihbuchung, overwriting
         ' what the caller set. For new movements it also reads the recipient's current lending
         ' stock. Returns False and reports a message when the article does not exist for the
