@@ -109,7 +109,7 @@ Public Class VerleihungJobTests
     End Sub
 
     ' VVLH-05: movements into job 500: an issue booked online raises D10000's stock, an offline one waits until the job
-    ' is processed; deleting the job takes every booked movement back; a new job stops at the licence check.
+    ' (or all open movements of the recipient) is processed; deleting the job takes every booked movement back; a new job stops at the licence check.
     <Fact>
     Public Sub Verleihbuchungen_AddProcessDeleteInit()
         Using man = TestDatabase.Open()
@@ -121,6 +121,9 @@ Public Class VerleihungJobTests
             vb.AbfVerleihbuchungenJobProcess(man, 500, Nothing)
             Assert.Equal(17D, Bestand(man))
             Assert.Equal(0L, Convert.ToInt64(Scalar(man, "SELECT COUNT(*) FROM abaVerleihbuchungen WHERE Job = 500 AND Status <> 0")))
+            Assert.True(vb.AbfVerleihbuchungJobAddItem(man, Ausgabe(1D, False)))
+            vb.AbfVerleihbuchungenVerleihProcess(man, "D10000", Nothing)
+            Assert.Equal(18D, Bestand(man))
 
             Dim errors As New ApplicationStateInfo
             Assert.True(vb.AbfVerleihbuchungJobDelete(man, 500, True, errors), errors.GetDescriptionSummary())
