@@ -43,6 +43,29 @@ Public Class IntegrationJobTests
         End Using
     End Sub
 
+    ' CreateLagerPlatzBuchung: an issue needs a source bin and a transfer both bins (both messages at once); an issue of
+    ' an article without withdrawal method takes the whole quantity from stock handle 0; batch duty carries the batches.
+    <Fact>
+    Public Sub CreateLagerPlatzBuchung_BinAndWithdrawalRules()
+        Using man = TestDatabase.Open()
+            Assert.Throws(Of OfficeLineException)(Function() BasicFunctions.CreateLagerPlatzBuchung(man, "A-100", 0, New LagerPosition With {.MengeBasis = 12}, "AB", "x", 0, 0))
+            Dim beide = Assert.Throws(Of OfficeLineException)(Function() BasicFunctions.CreateLagerPlatzBuchung(man, "A-100", 0, New LagerPosition With {.MengeBasis = 12}, "UM", "x", 0, 0))
+            Assert.Equal(2, beide.Message.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+
+            Dim abgang = BasicFunctions.CreateLagerPlatzBuchung(man, "A-100", 0, New LagerPosition With {.MengeBasis = 12}, "AB", "x", 102, 0)
+            Assert.Equal(0, abgang.AbbuchBestand.BestandsHandle)
+            Assert.Equal(1D, abgang.AbbuchBestand.Abbuchmenge)
+            Assert.False(abgang.ChargenPflichtigkeit)
+
+            Dim pos As New LagerPosition With {.MengeBasis = 5, .ChargenCollection = New ChargenEintragCollection}
+            pos.ChargenCollection.Add(New ChargenEintrag With {.Charge = "CH-01", .Menge = 5})
+            Dim charge = BasicFunctions.CreateLagerPlatzBuchung(man, "B-200", 0, pos, "AB", "x", 103, 0)
+            Assert.True(charge.ChargenPflichtigkeit)
+            Assert.Same(pos.ChargenCollection, charge.ChargenCollection)
+            Assert.Equal(0D, charge.AbbuchBestand.Abbuchmenge)
+        End Using
+    End Sub
+
     ' VBB-02: picking stores and bins (blocked store only when allowed, base bins), bin names, site lists, batch stock.
     <Fact>
     Public Sub LagerIntegration_Queries()
