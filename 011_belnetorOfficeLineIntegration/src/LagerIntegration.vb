@@ -217,8 +217,8 @@ Public Class LagerIntegration
     End Sub
 
     ''' <summary>
-    ''' Adds both quantities onto lPos, and the batches of lagerPos are merged into those of
-    ''' lPos.
+    ''' Adds both quantities onto lPos, and the batches and serial numbers of lagerPos are merged
+    ''' into those of lPos.
     ''' </summary>
     Public Shared Sub AddLagerPos(lPos As LagerPosition, lagerPos As LagerPosition)
         lPos.MengeBasis += lagerPos.MengeBasis
@@ -226,7 +226,8 @@ Public Class LagerIntegration
         Dim chCol As New ChargenCollection(lPos.ChargenCollection)
         chCol.Merge(lagerPos.ChargenCollection)
         lPos.ChargenCollection = chCol.ToChargenEintragCollection
-        Dim snCol As New SeriennummernCollection(lagerPos.SeriennummernEintraege)
+        Dim snCol As New SeriennummernCollection(lPos.SeriennummernEintraege)
+        snCol.Merge(New SeriennummernCollection(lagerPos.SeriennummernEintraege))
         lPos.SeriennummernEintraege = snCol.ToSeriennummernEintragCollection
     End Sub
 

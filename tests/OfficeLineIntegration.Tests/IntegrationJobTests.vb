@@ -85,6 +85,34 @@ Public Class IntegrationJobTests
         End Using
     End Sub
 
+    ' Stock positions per bin: adding to a bin already listed sums the quantities and joins batches and serial numbers;
+    ' subtracting reduces the bin and takes its batch quantities and serial numbers out; an unlisted bin is an error.
+    <Fact>
+    Public Sub LagerPositionen_AddAndSubtract()
+        Dim positionen As New LagerPositionCollection
+        LagerIntegration.AddLagerPos(positionen, Position(102, "HL-01", 1, "CH-01", "SN-1"))
+        LagerIntegration.AddLagerPos(positionen, Position(102, "HL-01", 1, "CH-01", "SN-2"))
+        LagerIntegration.AddLagerPos(positionen, Position(103, "HL-02", 1, "CH-02", "SN-3"))
+        Assert.Equal(2, positionen.Count)
+        Dim hl01 = positionen(0)
+        Assert.Equal(2D, hl01.Menge)
+        Assert.Equal(2D, hl01.ChargenCollection.Cast(Of ChargenEintrag)().Single().Menge)
+        Assert.Equal({"SN-1", "SN-2"}, hl01.SeriennummernEintraege.Cast(Of SeriennummernEintrag)().Select(Function(e) e.Seriennummer).ToArray())
+
+        LagerIntegration.SubstractLagerPositionCollection(positionen, Position(102, "HL-01", 1, "CH-01", "SN-1"))
+        Assert.Equal(1D, hl01.Menge)
+        Assert.Equal(1D, hl01.ChargenCollection.Cast(Of ChargenEintrag)().Single().Menge)
+        Assert.Equal({"SN-2"}, hl01.SeriennummernEintraege.Cast(Of SeriennummernEintrag)().Select(Function(e) e.Seriennummer).ToArray())
+        Assert.Throws(Of OfficeLineException)(Function() LagerIntegration.SubstractLagerPositionCollection(positionen, Position(101, "HL", 1, "CH-01", "SN-9")))
+    End Sub
+
+    Private Shared Function Position(platz As Integer, kurz As String, menge As Decimal, charge As String, serienNr As String) As LagerPosition
+        Dim pos As New LagerPosition With {.PlatzHandle = platz, .Kurzbezeichnung = kurz, .Menge = menge, .MengeBasis = menge}
+        pos.ChargenCollection.Add(New ChargenEintrag With {.Charge = charge, .Menge = menge})
+        pos.SeriennummernEintraege.Add(New SeriennummernEintrag With {.Seriennummer = serienNr})
+        Return pos
+    End Function
+
     ' VBB-03: base, stock and sales units of A-100 (1 carton = 12 pieces, 1 pack = 6, 1 box = 4 packs).
     <Fact>
     Public Sub ArtikelHelper_ConvertsUnits()
