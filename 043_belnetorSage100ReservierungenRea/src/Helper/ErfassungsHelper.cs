@@ -24,6 +24,7 @@ using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 
 namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
 {
+    using DataSchemaHelper = belnetor.Shared.Data.Data.DataSchemaHelper;
     /// <summary>
     /// Static helpers for order entry that keep stock reservations in the line's GARRITIX properties and
     /// write them to the database. A line of type Variante is not reserved itself; its leaf
@@ -82,7 +83,7 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
                 pos.GARRITIXProperties.DecimalValues["abaReservierungMengeVorPosOffen"] = mengeBasisAuftrag.ToDecimal();
                 // A line that is not saved yet has no handle, so the new handle is used for the
                 // lookup instead.
-                var vorgaengerPositionen = AbfVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
+                var vorgaengerPositionen = TelrirelVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
                 if (vorgaengerPositionen != null && vorgaengerPositionen.Any())
                 {
                     // Only the first predecessor line counts. Example: ordered 100, delivered 60,
@@ -220,7 +221,7 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
                     // Component fields overwrite the line-level fields with the same names.
                     // Afterwards the dialog shows values for the selected component.
                     pos.GARRITIXProperties.DecimalValues["abaReservierungMengeVorPosOffen"] = stueck.MengeBasis.ToDecimal();
-                    var vorgaengerPositionen = AbfVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
+                    var vorgaengerPositionen = TelrirelVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
                     if (vorgaengerPositionen != null && vorgaengerPositionen.Any())
                     {
                         var diff = vorgaengerPositionen.FirstOrDefault().GGBestellt - vorgaengerPositionen.FirstOrDefault().GGGeliefert;

@@ -110,7 +110,7 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.ServiceCalls
 
                     ReservierungsFunctions.SetReservierungenPps(faPos, resForPos);
                     // The same list is stored twice, once as position data and once as part data.
-                    ReservierungsFunctions.SetReservierungenPps(faPos, resForPos, isStueckDaten: true);
+                    ReservierungsFunctions.SetReservierungenPps(faPos, resForPos, true);
 
                     // Lagerplatz-Kurzbezeichnung setzen
                     var resInfoAll = ReservierungInfoDataPps.Get(man, faBeleg, faPos) ?? new ReservierungenInfoList();
@@ -156,7 +156,7 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.ServiceCalls
                     }
 
                     ReservierungsFunctions.SetReservierungenPps(faPos, resForPos);
-                    ReservierungsFunctions.SetReservierungenPps(faPos, resForPos, isStueckDaten: true);
+                    ReservierungsFunctions.SetReservierungenPps(faPos, resForPos, true);
                 }
             }
             catch (Exception ex)

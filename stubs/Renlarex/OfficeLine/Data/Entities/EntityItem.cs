@@ -19,6 +19,9 @@ namespace Renlarex.OfficeLine.Data.Entities
 
         public UserDefinedFieldValueCollection UserDefinedFields { get; } = new UserDefinedFieldValueCollection();
 
+        /// <summary>The values of every column of the row the item was read from, by column name.</summary>
+        public IDictionary<string, object> Container { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
         internal void Attach(GenericDevice device, string table, string[] keys)
         {
             Device = device;
@@ -44,6 +47,7 @@ namespace Renlarex.OfficeLine.Data.Entities
             {
                 var name = r.GetName(i);
                 var value = r.IsDBNull(i) ? null : r.GetValue(i);
+                Container[name] = value;
                 if (props.TryGetValue(name, out var prop))
                 {
                     if (value == null) continue;

@@ -46,6 +46,12 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
         public string RessourceTyp { get; set; } = string.Empty;
         public string RessourceNummer { get; set; } = string.Empty;
+        /// <summary>The article of a material position (its resource number).</summary>
+        public string Artikelnummer => RessourceNummer;
+        public string Matchcode { get; set; } = string.Empty;
+        public string Lagermengeneinheit { get; set; } = string.Empty;
+        /// <summary>The entry screen's state of the position (IsSelected, IsDeleted).</summary>
+        public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
         public int AuspraegungsHandle { get; set; }
         public int PlatzHandle { get; set; }
         public decimal Menge { get; set; }

@@ -10,6 +10,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         /// <summary>Sign of the document type in the revenue statistics (1, -1 for credit notes, 0 none).</summary>
         public short StatistikUmsatzWirkung { get; set; }
         public string Bezeichnung { get; set; }
+        /// <summary>The name of the document type on reports.</summary>
+        public string BezeichnungReport => Bezeichnung;
         public string Nummernkreis { get; set; }
         public bool FibuUebergabe { get; set; }
         public short VKProjekt { get; set; }

@@ -94,6 +94,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Kennzeichen => Belegart?.Kennzeichen;
         /// <summary>Saved: the document was loaded from or written to the database.</summary>
         public BelegSpeicherstatus Speichermode { get; set; }
+        public BelegSpeicherstatus Speicherstatus => Speichermode;
         public string Bezeichnung => Belegart?.Bezeichnung;
         public BelegProjekt Projekt => new BelegProjekt { Projektnummer = VKProjektnummer };
         public string BelegnummerFormatiert => Belegnummer.ToString(CultureInfo.InvariantCulture);

@@ -47,6 +47,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string LangtextHtml { get; set; }
         public string LangtextRtf { get; set; }
         public bool LangtextIstRichtext { get; set; }
+        /// <summary>The article's match code.</summary>
+        public string Matchcode { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
@@ -169,6 +171,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 return false;
             }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
+            Matchcode = man.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", where);
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
             return true;

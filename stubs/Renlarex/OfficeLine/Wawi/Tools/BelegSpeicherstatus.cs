@@ -2,5 +2,10 @@
 // moved here from BelegEngine/Beleg.cs, the namespace its callers name).
 namespace Renlarex.OfficeLine.Wawi.Tools
 {
-    public enum BelegSpeicherstatus { Neu = 0, Gespeichert = 1, Geparkt = 2, SpeichermodusGeparkt = Geparkt }
+    public enum BelegSpeicherstatus
+    {
+        Neu = 0, Gespeichert = 1, Geparkt = 2, SpeichermodusGeparkt = Geparkt,
+        // names of the reservation capture (043): a new document, a loaded one whose changes are not saved yet
+        NeuNichtGespeichert = Neu, GeaendertNichtGespeichert = Gespeichert
+    }
 }

@@ -38,9 +38,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Lieferartikel = Artikel,
         Frei = 22,
         Ressource = 23,
-        // names of the reservation capture (043): material, working time and service positions
-        Material = 24,
-        Arbeitszeit = 25,
-        Serviceposition = 26
+        // names of the reservation capture (043): article (material), wage (working time) and service positions
+        Material = Artikel,
+        Arbeitszeit = Lohn,
+        Serviceposition = Serviceartikel
     }
 }
