@@ -34,7 +34,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal IstMenge { get; set; }
         public bool IstAktiv { get; set; }
         public bool IstBeendet { get; set; }
-        public List<BelegPosition> Positionen { get; } = new List<BelegPosition>();
+        public BelegPositionCollection Positionen { get; } = new BelegPositionCollection();
         /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
         public List<Beleg> Belege { get; } = new List<Beleg>();
         /// <summary>The order's originators (ELBELORPpsFaBelegeBedarfVerursacher), read by Load, written by Save.</summary>
