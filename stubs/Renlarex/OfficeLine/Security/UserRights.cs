@@ -7,6 +7,7 @@ namespace Renlarex.OfficeLine.Security
         Insert = 2,
         Update = 3,
         Delete = 4,
-        ChangeInstance = 5
+        // changing an existing instance is the update right
+        ChangeInstance = Update
     }
 }

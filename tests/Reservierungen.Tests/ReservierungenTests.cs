@@ -1,0 +1,74 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Sage100.Integration.Reservierung.Data;
+using Dapper;
+using RenlarexHost;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Reservierungen.Tests
+{
+    public class ReservierungenTests
+    {
+        private static readonly Lazy<string> Template = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "res-template-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "res-seed.sql") });
+            return file;
+        });
+
+        private static string NewDatabase()
+        {
+            var file = Path.Combine(Path.GetTempPath(), "res-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(Template.Value, file);
+            return file;
+        }
+
+        private static int Run(string db, params string[] args)
+        {
+            var plugin = typeof(belnetor.Sage100.Reservierungen.RealTimeData.AppLibraryCallSecurity).Assembly.Location;
+            return Program.Main(new[] { "--db", db, "--plugin", plugin }.Concat(args).ToArray());
+        }
+
+        // RES-01: the open reservations of an article and batch, whatever the kind (sales order 3, production order 80).
+        [Fact]
+        public void GetList_ArticleAndBatch()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var list = ReservierungData.GetList(man, "A-100", 0, "CH-1");
+                Assert.Equal(new[] { 1, 3 }, list.Select(r => r.ReservierungsId).OrderBy(i => i).ToArray());
+                Assert.Equal(DispositionsTyp.Kundenauftrag, list.Single(r => r.ReservierungsId == 1).Type);
+            }
+        }
+
+        // RES-01: ending a sales order's reservations removes them and, with the change log on (250209330), logs each as
+        // changed and deleted; the production order's reservation stays.
+        [Fact]
+        public void ReservierungenBeenden_DeletesAndLogs()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                Assert.Equal(2, ReservierungData.ReservierungenBeenden(man, DispositionsTyp.Kundenauftrag, 4711));
+                Assert.Equal(new[] { 3 }, man.MainDevice.RealConnection.Query<int>("SELECT ReservierungsID FROM abaReservierungen").ToArray());
+                Assert.Equal(4, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaReservierungenProtokoll WHERE BelID = 4711"));
+                Assert.Equal(0, ReservierungData.ReservierungenBeenden(man, DispositionsTyp.Kundenauftrag, 4711));
+            }
+        }
+
+        // RES-07: the macro deletes one reservation through the host runner; a second call finds none.
+        [Fact]
+        public void MacroReservierungLoeschen_DeletesOnce()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "macro", "MacroReservierungLoeschen", "_ReservierungsID=2"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(new[] { 1, 3 }, man.MainDevice.RealConnection.Query<int>("SELECT ReservierungsID FROM abaReservierungen ORDER BY 1").ToArray());
+        }
+    }
+}
