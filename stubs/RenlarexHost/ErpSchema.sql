@@ -2756,3 +2756,21 @@ ALTER TABLE ELBELORVKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
+-- 037/043 (reservations): the user fields of document types (reservation effect, mode, capture mode) and of
+-- warehouses (reservable for sales / production)
+ALTER TABLE ELBELORVKBelegarten ADD USER_ReservierungWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_ReservierungModus smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_ReservierungModusErfassung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_ReservierungWirkung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_ReservierungModus smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_ReservierungModusErfassung smallint NULL
+GO
+ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
+GO
+ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
+GO

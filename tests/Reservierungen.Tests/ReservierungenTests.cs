@@ -61,6 +61,25 @@ namespace Reservierungen.Tests
             }
         }
 
+        // RES-06: a delivery note made from an order that already holds reservations of the same effect reserves nothing
+        // again (0); on its own it takes its document type's effect (-1).
+        [Fact]
+        public void MacroGetReservierungWirkung_ReferenceHoldsReservations()
+        {
+            var db = NewDatabase();
+            var output = new StringWriter();
+            var stdout = Console.Out;
+            Console.SetOut(output);
+            try
+            {
+                Assert.Equal(0, Run(db, "macro", "MacroGetReservierungWirkung", "_Erfassungsart=4000", "_BelegKennzeichen=VLS", "_HandleReferenzbeleg=4711"));
+                Assert.Equal(0, Run(db, "macro", "MacroGetReservierungWirkung", "_Erfassungsart=4000", "_BelegKennzeichen=VLS", "_HandleReferenzbeleg=0"));
+            }
+            finally { Console.SetOut(stdout); }
+            var results = output.ToString().Split('\n').Where(l => l.Contains("_ReservierungWirkung =")).Select(l => l.Trim()).ToArray();
+            Assert.Equal(new[] { "_ReservierungWirkung = 0", "_ReservierungWirkung = -1" }, results);
+        }
+
         // RES-07: the macro deletes one reservation through the host runner; a second call finds none.
         [Fact]
         public void MacroReservierungLoeschen_DeletesOnce()

@@ -2,3 +2,5 @@ INSERT INTO abaReservierungen (Mandant, Type, BelID, BelPosID, BelPosStID, Platz
 INSERT INTO abaReservierungen (Mandant, Type, BelID, BelPosID, BelPosStID, PlatzID, VorPosID, Artikelnummer, AuspraegungID, MengeLager, MengeBasis, ReservierungWirkung, Charge, IstGeloescht, IstTemporaer) VALUES (1, 3, 4711, 2, 0, 10, 2, 'A-100', 0, 4, 4, 1, 'CH-2', 0, 0);
 INSERT INTO abaReservierungen (Mandant, Type, BelID, BelPosID, BelPosStID, PlatzID, VorPosID, Artikelnummer, AuspraegungID, MengeLager, MengeBasis, ReservierungWirkung, Charge, IstGeloescht, IstTemporaer) VALUES (1, 80, 900, 1, 0, 10, 0, 'A-100', 0, 2, 2, 1, 'CH-1', 0, 0);
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250209330, 0, '*', '-1');
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_ReservierungWirkung, USER_ReservierungModus, USER_ReservierungModusErfassung) VALUES ('VVA', 'Auftrag', -1, 1, 1), ('VLS', 'Lieferschein', -1, 0, 0);
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen) VALUES (1, 4711, 'VVA');
