@@ -6,6 +6,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System.Linq;
 using FaBeleg = Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg;
+using Rueckmeldung = Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung;
 
 namespace belnetor.Sage100.Reservierungen
 {
@@ -48,6 +49,20 @@ namespace belnetor.Sage100.Reservierungen
             matchcode = GenericDeviceDapper.QueryFirstOrDefault<string>(man.MainDevice, "SELECT Matchcode FROM ELBELORKontokorrent WHERE Mandant = @Mandant AND Kto = @Kto",
                 new { Mandant = man.Id, Kto = kundennummer }) ?? string.Empty;
             return true;
+        }
+
+        /// <summary>
+        /// A feedback with reference (e.g. from picking) names the production order but not its position: the material
+        /// position of the order for the feedback's article becomes its reference, so the batches reserved for it can be
+        /// taken over.
+        /// </summary>
+        public static void SetRueckmeldungBezug(Mandant man, Rueckmeldung rm)
+        {
+            if (rm == null || rm.BelegHandle == 0 || rm.BelegPositionsHandle != 0) return;
+            rm.BelegPositionsHandle = GenericDeviceDapper.QueryFirstOrDefault<int>(man.MainDevice,
+                "SELECT BelPosID FROM ELBELORPpsFaBelegePositionen WHERE Mandant = @Mandant AND BelID = @BelID AND RessourceTyp = 'MA' " +
+                "AND RessourceNummer = @Artikel AND AuspraegungID = @Auspraegung ORDER BY Position",
+                new { Mandant = man.Id, BelID = rm.BelegHandle, Artikel = rm.Artikelnummer, Auspraegung = rm.AuspraegungsHandle });
         }
     }
 }

@@ -179,7 +179,7 @@ namespace belnetor.Sage100.Reservierungen.GARRITIX
                      // order's reservations marked with istGeloescht set to true; otherwise the
                      // undelete leaves them unchanged.
                      if (ConversionHelper.ToBoolean(ctx.Mandant.PropertyManager.GetValue(250209316)))
-                        ReservierungDataPpsFa.UpdateGeloescht(ctx.Mandant, ctx.Beleg.BelegHandle, 0, istGeloescht: true);
+                        ReservierungDataPpsFa.UpdateGeloescht(ctx.Mandant, ctx.Beleg.BelegHandle, 0, true);
 
                      return true;
                   }
@@ -398,7 +398,7 @@ namespace belnetor.Sage100.Reservierungen.GARRITIX
             var mandant = ctx.Mandant;
             var beleg = ctx.Beleg;
 
-            BelegHelperAbf.BelegLoad(mandant, beleg);
+            ReservierungDataAbf.Load(mandant, beleg);
 
             return true;
          }

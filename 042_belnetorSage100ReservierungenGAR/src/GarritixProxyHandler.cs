@@ -22,11 +22,13 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Reservierung.Helper;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using belnetor.Sage100.Integration.Reservierung.Const;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Reservierungen.RealTimeData.Helper;
 using belnetor.Sage100.Reservierungen.ReservierungErfassung;
 using belnetor.Sage100.Reservierungen.RealTimeData.ServiceCalls;
+using static belnetor.Shared.FromSage.StringExpression;
+using UserDefinedField = belnetor.Shared.Data.UserDefinedField;
 
 namespace belnetor.Sage100.Reservierungen.GARRITIX
 {

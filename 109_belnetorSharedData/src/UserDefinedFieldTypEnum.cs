@@ -12,6 +12,7 @@ namespace belnetor.Shared.Data
         Integer = 2,
         Short = Integer,
         SmallInt = Integer,
+        Byte = Integer,
         Bj = Integer,
         LongInteger = 3,
         Int = LongInteger,

@@ -179,7 +179,6 @@ namespace Renlarex.OfficeLine.Pps.Kalender { internal static class NamespaceMark
 namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Kapazitaetsplanung.Config { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Pelriro { internal static class NamespaceMarker { } }
-namespace Renlarex.OfficeLine.Pps.RealTimeData { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Ressourcenliste { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.Rueckmeldung { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine { internal static class NamespaceMarker { } }

@@ -32,7 +32,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			Manuell = 0,
 			Automatisch = 1,
 			// the name the capture (043) gives the mode left open
-			Undefined = ByBelegart
+			Undefined = ByBelegart,
+			// the reservation proxy (042): only the selected positions
+			NurSelektiertePositionen = 2
 		}
 
 		public enum ReservierungModus
@@ -59,7 +61,13 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			Bestandserhöhung = Positiv,
 			// the names of the capture (043): no effect, and the effect its sorting leaves out
 			None = Keine,
-			Ignoriert = 3
+			Ignoriert = 3,
+			// the names of the reservation handlers (042) for the stored values -1, 1 and 2, and the binding (stock
+			// reducing) effect
+			NichtErfassbar = Negativ,
+			Endgueltig = Positiv,
+			Temporaer = KeineAberUebernahmeAusRefBeleg,
+			KommitWirkung = Negativ
 		}
 
         public enum SecurityApps : int

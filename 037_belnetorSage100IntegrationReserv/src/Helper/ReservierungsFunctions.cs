@@ -499,7 +499,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         /// <param name="belPos"></param>
         /// <param name="load">true ... Reservierungen von 'Laden', false ... Reservierungen von 'Erfassen'</param>
         /// <returns></returns>
-        public static ReservierungenList GetReservierungenAbf(BelegPosition belPos, bool load)
+        public static ReservierungenList GetReservierungenAbf(BelegPosition belPos, bool load = false)
         {
             var loadParName = "belnetorReservierungen";
             if (load) loadParName = "belnetorReservierungenLoaded";
@@ -519,7 +519,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         /// <param name="stck"></param>
         /// <param name="load">true ... Reservierungen von 'Laden', false ... Reservierungen von 'Erfassen'</param>
         /// <returns></returns>
-        public static ReservierungenList GetReservierungenAbf(BelegStueckliste stck, bool load)
+        public static ReservierungenList GetReservierungenAbf(BelegStueckliste stck, bool load = false)
         {
             var loadParName = "belnetorReservierungen";
             if (load) loadParName = "belnetorReservierungenLoaded";

@@ -46,6 +46,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
         public string RessourceTyp { get; set; } = string.Empty;
         public string RessourceNummer { get; set; } = string.Empty;
+        public PositionstypBelegposition PositionType => RessourceTyp == "MA" ? PositionstypBelegposition.ArtikelMaterial
+            : RessourceTyp == "FF" ? PositionstypBelegposition.Fremdfertigung : PositionstypBelegposition.Ressource;
         /// <summary>The article of a material position (its resource number).</summary>
         public string Artikelnummer => RessourceNummer;
         public string Matchcode { get; set; } = string.Empty;

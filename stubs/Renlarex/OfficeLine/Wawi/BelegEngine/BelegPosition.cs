@@ -90,6 +90,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RahmenvertragPosHandleLoad { get; set; }
         public Stuecklistentyp Stuecklistentyp { get; set; }
         public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
+        /// <summary>The parts list as the position was loaded.</summary>
+        public BelegStuecklisteCollection StuecklistenLoad { get; set; } = new BelegStuecklisteCollection();
         /// <summary>Elements removed from the bill of materials since the last save.</summary>
         public BelegStuecklisteCollection StuecklisteDeleted { get; set; } = new BelegStuecklisteCollection();
         public BelegPositionDataServiceTransfer DataServiceTransfer { get; } = new BelegPositionDataServiceTransfer();

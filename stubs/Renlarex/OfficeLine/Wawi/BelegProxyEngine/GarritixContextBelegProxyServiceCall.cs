@@ -16,5 +16,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
 
         public Beleg Beleg { get; }
         public string ServiceCall { get; }
+        /// <summary>The parameters of the call (FunctionCallParameter1 …).</summary>
+        public Renlarex.Shared.RealTimeData.Common.NamedParameters NamedParameters { get; } = new Renlarex.Shared.RealTimeData.Common.NamedParameters();
     }
 }

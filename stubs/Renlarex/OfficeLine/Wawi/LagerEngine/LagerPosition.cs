@@ -9,6 +9,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public int BestandsHandle { get; set; }
         public string Kurzbezeichnung { get; set; } = string.Empty;
         public string Mengeneinheit { get; set; }
+        public int PicklistenPositionsHandle { get; set; }
+        public int LaufendeNummer { get; set; }
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
         public string Text { get; set; } = string.Empty;

@@ -11,6 +11,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Bestellung = Bestelldisposition, AktEinkAuftrag = Bestelldisposition,
         PpsRueckmeldung = 81, Disposition = 82, Verkaufskommissionierung = 83, Lagerentnahme = 70,
         // demand and stock lines (043)
-        Bedarf = 85, Bestand = 86
+        Bedarf = 85, Bestand = 86,
+        // the kinds the reservation proxy (042) hands on: none, total debit, replenishment, reserve, ordered reserve
+        Nichts = 0, Abbuchung = 87, Nachschub = Fertigungsauftrag, Reserve = 88, BestellteReserve = 90
     }
 }

@@ -41,6 +41,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the reservation capture (043): article (material), wage (working time) and service positions
         Material = Artikel,
         Arbeitszeit = Lohn,
-        Serviceposition = Serviceartikel
+        Serviceposition = Serviceartikel,
+        // names of the reservation handlers (042)
+        Standardposition = Artikel,
+        Kombinationsposition = Stkl,
+        Vorlauf = 27,
+        Fremdartikelstueckliste = 28
     }
 }

@@ -24,6 +24,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Continue = Handelstückliste,
         // names of the reservation capture (043): variant and kit bills reserve per component
         Variante = Stueckliste,
-        Baukasten = Stueckliste
+        Baukasten = Stueckliste,
+        // names of the reservation handlers (042)
+        LosgroesseErfassen = Stueckliste,
+        Variabel = Stueckliste
     }
 }

@@ -6,7 +6,7 @@ namespace belnetor.Sage100.Reservierungen.Helper
     /// <summary>
     /// Helpers of the reservation capture.
     /// </summary>
-    public static class ReservierungsFunctions
+    internal static class ReservierungsFunctions
     {
         /// <summary>Takes a batch's user-field value into a reservation's user field (a database null as no value).</summary>
         public static void FillUserFieldValue(UserDefinedField udf, object value)
