@@ -187,7 +187,7 @@ namespace belnetor.Sage100.Reservierungen.GARRITIX
                // Fertigungsmaterialeinlastung
                case UC.FaZuMaterialeinlastungStart:
                   {
-                     var ctx = (context as Fa.GarritixContextParameterBag) ?? throw new ArgumentException("ctx");
+                     var ctx = (context as Rm.GarritixContextParameterBag) ?? throw new ArgumentException("ctx");
                      // Material loading expects the production order under "FABeleg" in the
                      // parameter bag; with the as-cast, a missing or wrongly typed value is passed
                      // on as null.
