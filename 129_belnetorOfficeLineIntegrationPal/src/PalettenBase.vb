@@ -25,6 +25,15 @@ End Class
 
 Public Class LadungstraegerCollectionBase
     Inherits List(Of ILadungstraeger)
+
+    ''' <summary>A collection of the same kind holding a clone of each load carrier, tied to parentPalette.</summary>
+    Public Function Clone(ByVal parentPalette As IPalette) As LadungstraegerCollectionBase
+        Dim copy As LadungstraegerCollectionBase = DirectCast(Activator.CreateInstance(Me.GetType()), LadungstraegerCollectionBase)
+        For Each lt As ILadungstraeger In Me
+            copy.Add(lt.Clone(parentPalette))
+        Next
+        Return copy
+    End Function
 End Class
 
 Public Class PaletteDruckCollectionBase

@@ -30,4 +30,9 @@ Public Class LicenseProvider
         Return valid
     End Function
 
+    ''' <summary>Shows the licence of the module (131's LicenseProvider.LicenzeEdit routes rental and load carriers here).</summary>
+    Public Shared Sub LicenzeEdit(ByVal man As Mandant, ByVal app As Integer, ByVal errors As ApplicationStateInfo)
+        GetLicense(man, app, Nothing, False, New LicErrorCollection).Edit()
+    End Sub
+
 End Class

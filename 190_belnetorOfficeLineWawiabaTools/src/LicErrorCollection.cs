@@ -31,6 +31,9 @@ namespace belnetor.OfficeLine.Wawi.abaTools
 
         public LicErrorItem oItem(int index) => _items[index];
 
+        /// <summary>The messages in order (For Each over the collection).</summary>
+        public List<LicErrorItem>.Enumerator GetEnumerator() => _items.GetEnumerator();
+
         // the ByRef form for the C# callers that pass ref; its optional flag keeps Visual Basic callers on the ByVal form
         public LicErrorItem oItem(ref int index, bool byRef = true) => _items[index];
 
