@@ -327,7 +327,7 @@ Public Class EtikettenConfig
   ''' </summary>
   Public Function PickPlatz(man As Mandant) As String
 
-    Return LagerHelper.GetLagerkennung(man, PickPlatzID)
+    Return Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, PickPlatzID)
   End Function
 
 #Region " Methoden "

@@ -117,7 +117,7 @@ Public Class Schicht
         If _schichtID <= 0 Then
             ' Any ID below 1, including the -1 default, draws the next number from the abaSchicht
             ' counter. The ID is fixed before the existence check below uses it.
-            _schichtID = BasicFunctions.GetBelnetorTan(_man, TAN_NAME_ABASCHICHT, 1)
+            _schichtID = Integration.BasicFunctions.GetBelnetorTan(_man, TAN_NAME_ABASCHICHT, 1)
         End If
 
         ' An empty Bearbeiter defaults to the current user's name.

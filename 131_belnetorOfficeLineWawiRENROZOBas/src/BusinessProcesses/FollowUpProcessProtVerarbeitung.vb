@@ -21,7 +21,7 @@ Namespace BusinessProcesses
 
       Try
 
-        Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessStart, Me.GetType.FullName))
+        Integration.Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessStart, Me.GetType.FullName))
 
         Dim info As OfficeLineConnectionInfo
         info = TryCast(context, OfficeLineConnectionInfo)
@@ -77,9 +77,9 @@ Namespace BusinessProcesses
         cmd.AppendInParameter("ID", GetType(Integer), intMaxID)
 
         Try
-          Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessStartCommand, Me.GetType.FullName, cmd.DynamicSql))
+          Integration.Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessStartCommand, Me.GetType.FullName, cmd.DynamicSql))
           cmd.ExecuteNonQuery()
-          Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessEndeCommand, Me.GetType.FullName))
+          Integration.Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessEndeCommand, Me.GetType.FullName))
         Catch ex As Exception
           Throw
         End Try
@@ -88,10 +88,10 @@ Namespace BusinessProcesses
 
       Catch ex As Exception
         ' Exceptions are logged and swallowed, so the caller sees False, not an error.
-        Tools.TraceLog.[Error](String.Format(My.Resources.PrintFollowUpProcessCritical, Me.GetType.FullName, ex.Message))
+        Integration.Tools.TraceLog.[Error](String.Format(My.Resources.PrintFollowUpProcessCritical, Me.GetType.FullName, ex.Message))
       Finally
         ' Runs on the early returns too, so every start entry gets a matching end entry.
-        Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessEnde, Me.GetType.FullName))
+        Integration.Tools.TraceLog.Information(String.Format(My.Resources.PrintFollowUpProcessEnde, Me.GetType.FullName))
       End Try
 
       Return res

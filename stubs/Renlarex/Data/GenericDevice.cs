@@ -216,6 +216,7 @@ namespace Renlarex.OfficeLine.Data
         }
 
         public int ExecuteNonQuery(string sql) => NewCommand(sql).ExecuteNonQuery();
+        public int ExecuteNonQuery(string sql, bool useTransaction) => ExecuteNonQuery(sql);
         public int ExecuteNonQuery(string sql, bool useTransaction, bool ignoreErrors)
         {
             try { return ExecuteNonQuery(sql); }

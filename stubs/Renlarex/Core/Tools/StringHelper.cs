@@ -18,5 +18,11 @@ namespace Renlarex.Core.Tools
             }
             return text;
         }
+
+        /// <summary>The text in double quotes, quotes inside doubled (a CSV field).</summary>
+        public static string FormatDoubleQuoted(string text) => "\"" + (text ?? string.Empty).Replace("\"", "\"\"") + "\"";
+
+        /// <summary>The text without leading and trailing blanks; empty for null.</summary>
+        public static string Trim(string text) => (text ?? string.Empty).Trim();
     }
 }

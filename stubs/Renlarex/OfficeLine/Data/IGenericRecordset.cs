@@ -14,7 +14,9 @@ namespace Renlarex.OfficeLine.Data
     public enum GenericRecordsetState
     {
         Closed = 0,
-        Open = 1
+        Open = 1,
+        /// <summary>The ADO name of Open.</summary>
+        adStateOpen = Open
     }
 
     public interface IGenericRecordset : IGenericRecord, IDisposable

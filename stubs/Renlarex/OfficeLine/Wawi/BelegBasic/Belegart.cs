@@ -1,4 +1,6 @@
 // Stand-in for the Renlarex host: a document type, a row of KHKVKBelegarten / KHKEKBelegarten (Renlarex.OfficeLine.Wawi.BelegBasic.Belegart).
+using System;
+using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace Renlarex.OfficeLine.Wawi.BelegBasic
@@ -24,5 +26,26 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         public short GleichgewichtsStatistikBerechnetWirkung { get; set; }
         public bool GleichgewichtsStatistikRetour { get; set; }
         public bool GleichgewichtsStatistikKommissionGeliefert { get; set; }
+
+        /// <summary>The user fields (USER_* columns) of the document type's row in KHKEKBelegarten / KHKVKBelegarten.</summary>
+        public UserDefinedFieldCollection UserProperties(Mandant man)
+        {
+            var fields = new UserDefinedFieldCollection();
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "SELECT * FROM " + (Erfassungsart == Erfassungsart.Einkauf ? "KHKEKBelegarten" : "KHKVKBelegarten") + " WHERE Kennzeichen = @kz";
+                var p = cmd.CreateParameter();
+                p.ParameterName = "kz";
+                p.Value = (object)Kennzeichen ?? DBNull.Value;
+                cmd.Parameters.Add(p);
+                using (var r = cmd.ExecuteReader())
+                    if (r.Read())
+                        for (int i = 0; i < r.FieldCount; i++)
+                            if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                                fields.Add(new UserDefinedField(r.GetName(i), r.GetName(i), 0, false, null, true, null) { Value = r.IsDBNull(i) ? null : r.GetValue(i) });
+            }
+            return fields;
+        }
     }
 }

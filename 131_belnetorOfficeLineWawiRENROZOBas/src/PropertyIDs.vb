@@ -1,0 +1,20 @@
+' The company properties (Mandant.PropertyManager) of the traceability suite that BasicFunctions reads by name
+' (belnetor.OfficeLine.Wawi.RENROZO.Basic.PropertyIDs), which no folder defines. The numbers are those that
+' RVBStringsMatchReplacer reads for the same designations and that 024 reads for the production variant.
+Public Enum PropertyIDs
+    BEZ_VERSANDEINHEIT_EINZAHL_LANG = 250203712
+    BEZ_VERSANDEINHEIT_MEHRZAHL_LANG = 250203713
+    BEZ_VERSANDEINHEIT_EINZAHL_KURZ = 250203714
+    BEZ_VERSANDEINHEIT_MEHRZAHL_KURZ = 250203715
+    BEZ_MISCHPALETTE_EINZAHL = 250203716
+    BEZ_MISCHPALETTE_MEHRZAHL = 250203717
+    BEZ_GESPERRT_LANG = 250203804
+    BEZ_FREIGEGEBEN_LANG = 250203805
+    BEZ_UNGEPRUEFT_LANG = 250203806
+    BEZ_SONDERFREIGABE_LANG = 250203808
+    BEZ_SONDERFREIGABE_KURZ = 250203827
+    BEZ_GESPERRT_KURZ = 250203828
+    BEZ_FREIGEGEBEN_KURZ = 250203829
+    BEZ_UNGEPRUEFT_KURZ = 250203830
+    VARIANTE_PRODUKTION = 250203919
+End Enum
