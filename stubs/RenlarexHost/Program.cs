@@ -121,6 +121,8 @@ namespace RenlarexHost
                         Console.WriteLine("  data service       " + t.FullName + "  (DataServiceBase)");
                     else if (BaseNames(t).Contains("BusinessProcessBase"))
                         Console.WriteLine("  business process   " + t.FullName + "  (BusinessProcessBase)");
+                    else if (typeof(Renlarex.Shared.RealTimeData.Core.IReportFollowUpProcess).IsAssignableFrom(t))
+                        Console.WriteLine("  report follow-up   " + t.FullName + "  (after a print: process " + t.Name + " variable=value…)");
                 }
             }
         }
@@ -205,6 +207,17 @@ namespace RenlarexHost
         /// <summary>Runs a business process (data service) by its class name: name=value are its custom parameters; prints the rows it returns.</summary>
         private static int RunProcess(Mandant man, List<Assembly> assemblies, List<string> args)
         {
+            // a report follow-up process: the report engine runs it after a print with the print's variables
+            var followUp = assemblies.SelectMany(HostSession.Types).FirstOrDefault(t => !t.IsAbstract && (t.Name == args[0] || t.FullName == args[0])
+                                     && typeof(Renlarex.Shared.RealTimeData.Core.IReportFollowUpProcess).IsAssignableFrom(t));
+            if (followUp != null)
+            {
+                var variables = Pairs(args.Skip(1)).ToDictionary(kv => kv.Key, kv => (object)kv.Value);
+                var done = ((Renlarex.Shared.RealTimeData.Core.IReportFollowUpProcess)Activator.CreateInstance(followUp))
+                    .Execute(new Renlarex.OfficeLine.ControlCenter.Shared.OfficeLineConnectionInfo { Mandant = man }, variables, new Renlarex.Shared.RealTimeData.Core.ReportParameters(), new NamedParameters());
+                Console.WriteLine("process " + args[0] + " (report follow-up) = " + done);
+                return done ? 0 : 3;
+            }
             var type = assemblies.SelectMany(HostSession.Types).FirstOrDefault(t => !t.IsAbstract && (t.Name == args[0] || t.FullName == args[0])
                                      && typeof(Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase).IsAssignableFrom(t))
                        ?? throw new ArgumentException("no business process " + args[0]);
@@ -541,7 +554,7 @@ namespace RenlarexHost
             if (o is DateTime d) return d.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture);
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
             if (o.GetType().IsClass && (o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true || o is Renlarex.OfficeLine.Data.Entities.EntityItem))
-                return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && p.PropertyType.IsValueType || p.PropertyType == typeof(string))
+                return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsValueType || p.PropertyType == typeof(string)))
                                                                  .Select(p => p.Name + "=" + Show(p.GetValue(o)))
                                                                  .Concat(o.GetType().GetFields().Where(f => f.FieldType.IsValueType || typeof(IEnumerable).IsAssignableFrom(f.FieldType))
                                                                  .Select(f => f.Name + "=" + Show(f.GetValue(o))))) + "}";

@@ -50,6 +50,10 @@ namespace SqlServerStandIn
         private static readonly Regex LeftRightCall = new Regex(@"\b(LEFT|RIGHT)\s*\(", Opt);
         private static readonly Regex FormatCall = new Regex(@"\bFORMAT\s*\(", Opt);
         private static readonly Regex DateDiffCall = new Regex(@"\bDATEDIFF\s*\(", Opt);
+        // a number glued to the keyword after it (SET x = -1WHERE …): T-SQL ends the number at the letter, SQLite does not
+        private static readonly Regex GluedNumber = new Regex(@"(?<![\w.@$#\[" + Mark + @"])(\d+)(?=[A-Za-z_])(?![eE][+-]?\d|[xX])", Opt);
+        // INSERT … OUTPUT inserted.c [AS a], … VALUES (…) / SELECT …: SQLite returns the new row's columns after RETURNING
+        private static readonly Regex InsertOutput = new Regex(@"^(\s*INSERT\s+INTO\s+.+?)\s+OUTPUT\s+(inserted\.[\w\[\]]+(?:\s+AS\s+\w+)?(?:\s*,\s*inserted\.[\w\[\]]+(?:\s+AS\s+\w+)?)*)\s+((?:VALUES|SELECT)\b.*?)\s*$", Opt | RegexOptions.Singleline);
         private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
 
         /// <summary>Translates one T-SQL batch (one or more statements) into SQLite SQL.</summary>
@@ -60,6 +64,8 @@ namespace SqlServerStandIn
             var code = Protect(sql, literals);
             for (int i = 0; i < literals.Count; i++) literals[i] = CanonicalDate(literals[i]);
 
+            code = GluedNumber.Replace(code, "$1 ");
+            code = string.Join(";", code.Split(';').Select(st => InsertOutput.Replace(st, m => m.Groups[1].Value + " " + m.Groups[3].Value + " RETURNING " + Regex.Replace(m.Groups[2].Value, @"\binserted\.", "", Opt))));
             code = TableHints.Replace(code, "");
             code = BareNoLock.Replace(code, "");
             code = QueryHint.Replace(code, "");
