@@ -12,10 +12,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         /// <summary>Sign of the document type in the revenue statistics (1, -1 for credit notes, 0 none).</summary>
         public short StatistikUmsatzWirkung { get; set; }
         public string Bezeichnung { get; set; }
+        /// <summary>The name of the document type on reports.</summary>
+        public string BezeichnungReport => Bezeichnung;
         public string Nummernkreis { get; set; }
         public bool FibuUebergabe { get; set; }
         public short VKProjekt { get; set; }
         public bool Lagerbuchung { get; set; }
+        /// <summary>The stock movement type of the document type's receipts.</summary>
+        public string LagerbewegungsartPositiv { get; set; }
         public short LagerbuchungWirkung { get; set; }
         public short GleichgewichtsStatistik { get; set; }
         public bool GleichgewichtsStatistikBestellt { get; set; }

@@ -94,6 +94,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Kennzeichen => Belegart?.Kennzeichen;
         /// <summary>Saved: the document was loaded from or written to the database.</summary>
         public BelegSpeicherstatus Speichermode { get; set; }
+        public BelegSpeicherstatus Speicherstatus => Speichermode;
         public string Bezeichnung => Belegart?.Bezeichnung;
         public BelegProjekt Projekt => new BelegProjekt { Projektnummer = VKProjektnummer };
         public string BelegnummerFormatiert => Belegnummer.ToString(CultureInfo.InvariantCulture);
@@ -176,7 +177,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegStaffelrabattCollection Staffelrabatte { get; set; } = new BelegStaffelrabattCollection();
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         /// <summary>Saved positions removed from the document (deleted on save).</summary>
         public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();

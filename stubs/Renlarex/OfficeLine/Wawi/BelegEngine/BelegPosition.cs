@@ -46,6 +46,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Langtext { get; set; }
         public string LangtextHtml { get; set; }
         public string LangtextRtf { get; set; }
+        public bool LangtextIstRichtext { get; set; }
+        /// <summary>The article's match code.</summary>
+        public string Matchcode { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
@@ -148,7 +151,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             RahmenvertragPositionsHandle = rahmenvertragHandle;
             return true;
         }
-        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
@@ -168,6 +171,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 return false;
             }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
+            Matchcode = man.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", where);
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
             return true;
