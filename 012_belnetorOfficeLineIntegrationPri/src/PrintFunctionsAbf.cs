@@ -191,7 +191,7 @@ namespace belnetor.OfficeLine.Integration.Print
         {
             // Any value outside the known modes is handled like ExportKdAbhaengig and depends on
             // the account's USER_PdfExport field.
-            switch ((abaEnum.abaExportModus)ConversionHelper.ToInt16(this._beleg.Belegart.UserProperties(_man)["USER_ExportModus"].Value))
+            switch ((abaEnum.abaExportModus)ConversionHelper.ToInt16(BelegartExt.UserProperties(this._beleg.Belegart, _man)["USER_ExportModus"].Value))
             {
                 case abaEnum.abaExportModus.OhneExport:
                     return false;

@@ -636,7 +636,7 @@ namespace belnetor.OfficeLine.Integration.Print
                             // The project flag is checked only for sales and only when the
                             // Manufacturing2 license option is present; it is true when the
                             // document type is a collective document with Projekt=3.
-                            if (LicenseService.LicenseInfo.OptionAvailable(LicenseOptionsWawi.Manufacturing2))
+                            if (Renlarex.Licensing.OfficeLine.LicenseService.LicenseInfo.OptionAvailable(LicenseOptionsWawi.Manufacturing2))
                             {
                                 projectBelegartBool = mandant.MainDevice.Lookup.RowCount("KHKVKBelegarten", "Kennzeichen=" + SqlStrings.ToSqlString(belegkennzeichen) + " AND IstSammelbeleg=-1 AND Projekt=3") > 0;
                             }

@@ -1855,7 +1855,7 @@ CREATE TABLE ELBELORDruckbelegeKennzeichen (
     BelID int NOT NULL,
     Typ smallint NOT NULL,
     Druckbeleg smallint NOT NULL,
-    BerichtName varchar(255) NOT NULL,
+    BerichtName varchar(255) NOT NULL DEFAULT '',
     DruckbelegTAN int NULL,
     Druckindex smallint NULL,
     Warten smallint NULL,
@@ -2748,4 +2748,86 @@ GO
 ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint NULL
 GO
 ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
+GO
+-- 012 (older print engine for Abf documents): print forms (general, country 1 and 4), the print processes of document types
+-- and their steps, production-order purchase quantities; a document's language, form variant and print status date/user.
+CREATE TABLE ELBELORDruckbelege (
+    Druckbeleg smallint NOT NULL,
+    Typ smallint NOT NULL,
+    Report varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    LoesungId varchar(255) NULL,
+    PRIMARY KEY (Druckbeleg, Typ)
+)
+GO
+CREATE TABLE ELBELORDruckbelegeD (
+    Druckbeleg smallint NOT NULL,
+    Typ smallint NOT NULL,
+    Report varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    LoesungId varchar(255) NULL,
+    PRIMARY KEY (Druckbeleg, Typ)
+)
+GO
+CREATE TABLE ELBELORDruckbelegeA (
+    Druckbeleg smallint NOT NULL,
+    Typ smallint NOT NULL,
+    Report varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    LoesungId varchar(255) NULL,
+    PRIMARY KEY (Druckbeleg, Typ)
+)
+GO
+CREATE TABLE ELBELORDruckprozesseBelegarten (
+    Druckprozess int NOT NULL,
+    Typ smallint NOT NULL,
+    Belegkennzeichen varchar(255) NOT NULL,
+    Formularvariante varchar(255) NOT NULL,
+    Standard smallint NULL,
+    PRIMARY KEY (Druckprozess, Typ, Belegkennzeichen, Formularvariante)
+)
+GO
+CREATE TABLE ELBELORDruckprozesseDruckbelege (
+    Druckprozess int NOT NULL,
+    Typ smallint NOT NULL,
+    Druckbeleg smallint NOT NULL,
+    Druckindex smallint NULL,
+    Warten smallint NULL,
+    Exemplare smallint NULL,
+    Druckmodus smallint NULL,
+    PRIMARY KEY (Druckprozess, Typ, Druckbeleg)
+)
+GO
+CREATE TABLE KHKPPSFfBestellmengen (
+    Mandant smallint NOT NULL,
+    BelIdBestellung int NOT NULL,
+    BelIdFa int NOT NULL,
+    PRIMARY KEY (Mandant, BelIdBestellung, BelIdFa)
+)
+GO
+ALTER TABLE ELBELORVKBelege ADD Sprache varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Formularvariante varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD StatusDatum datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD StatusBearbeiter varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Sprache varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Formularvariante varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD StatusDatum datetime NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD StatusBearbeiter varchar(255) NULL
+GO
+CREATE TRIGGER KHKVKBelege_Update012 INSTEAD OF UPDATE ON KHKVKBelege
+BEGIN
+    UPDATE ELBELORVKBelege SET StatusDatum = NEW.StatusDatum, StatusBearbeiter = NEW.StatusBearbeiter WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
+GO
+CREATE TRIGGER KHKEKBelege_Update012 INSTEAD OF UPDATE ON KHKEKBelege
+BEGIN
+    UPDATE ELBELOREKBelege SET StatusDatum = NEW.StatusDatum, StatusBearbeiter = NEW.StatusBearbeiter WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
+END
 GO

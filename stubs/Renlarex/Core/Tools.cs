@@ -87,5 +87,18 @@ namespace Renlarex.Core.Tools
     {
         public SecureCredential(NamePasswordCredential credential) { Credential = credential; }
         public NamePasswordCredential Credential { get; }
+        public string Name => Credential?.Name;
+        /// <summary>The password as the host hands it out (read-only SecureString).</summary>
+        public System.Security.SecureString Password
+        {
+            get
+            {
+                var secure = new System.Security.SecureString();
+                foreach (var c in Credential?.Password ?? string.Empty) secure.AppendChar(c);
+                secure.MakeReadOnly();
+                return secure;
+            }
+        }
+        public bool UseIntegratedSecurity => Credential?.UseIntegratedSecurity ?? false;
     }
 }

@@ -222,10 +222,11 @@ namespace Renlarex.OfficeLine.Data
             catch (DbException) when (ignoreErrors) { return 0; }
         }
         public int ExecuteNonQuery(IGenericCommand cmd) => cmd.DbCommand.ExecuteNonQuery();
-        public bool TryExecuteNonQuery(string sql)
+        /// <summary>Runs the statement; a database error is reported in the result's state instead of thrown.</summary>
+        public GenericCommandExecuteResult TryExecuteNonQuery(string sql)
         {
-            try { ExecuteNonQuery(sql); return true; }
-            catch (DbException) { return false; }
+            try { return new GenericCommandExecuteResult(true, ExecuteNonQuery(sql), null); }
+            catch (DbException ex) { return new GenericCommandExecuteResult(false, 0, ex); }
         }
 
         public IGenericReader ExecuteReader(string sql) => new GenericReader(NewCommand(sql).ExecuteReader());

@@ -110,13 +110,13 @@ namespace Renlarex.OfficeLine.Engine
         public Mandant(Session session, short id, GenericDevice device) : base(id, device, session.Credential.Name)
         {
             ParentSession = session;
-            Credential = session.Credential;
+            Credential = new SecureCredential(session.Credential);
             Benutzer = new Benutzer(this, session.Credential.Name);
             PropertyManager = new PropertyManager(this);
         }
 
         public Session ParentSession { get; }
-        public NamePasswordCredential Credential { get; }
+        public SecureCredential Credential { get; }
         public Benutzer Benutzer { get; }
         public ParameterBag ParameterBag { get; set; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
@@ -158,6 +158,8 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>Host module licences (tokens such as "LagerErweitert"): the stand-in host is licensed for its base
         /// modules only, so no token is active.</summary>
         public bool IsLicenseTokenActive(string token) => false;
+        /// <summary>The company's country (company property 59021; 1 = Germany, 4 = Austria); without a row, 1.</summary>
+        public int CountryId => ConversionHelper.ToInt32(PropertyManager.GetValue(59021) ?? 1);
         public WawiMethods WawiMethods => new WawiMethods(this);
         public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();

@@ -77,6 +77,7 @@ namespace Renlarex.Shared.RealTimeData.Common
     {
         /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
+        public NamedParameter FromName(string name) => TryGetItem(name);
 
         public void SetParameter(string name, object value)
         {

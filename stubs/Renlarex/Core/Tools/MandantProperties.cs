@@ -70,6 +70,10 @@ namespace Renlarex.Core.Tools
 
         public bool GetBoolean(int id) => GetBoolean(id, false);
 
+        public const int IdSprache = 59020;
+        /// <summary>The company's language (property 59020); without a row, "D".</summary>
+        public string Sprache => ConversionHelper.ToString(_manager.GetValue(IdSprache) ?? "D");
+
         public short GetInt16(int id) => Get(id, 0);
 
         public int GetInt32(int id)

@@ -5,6 +5,7 @@ namespace Renlarex.Licensing.OfficeLine
     {
         Pps = 1024,
         LimitiertVariantesEin = 2048,
-        ERPAnbindung = 4096
+        ERPAnbindung = 4096,
+        Manufacturing2 = 8192
     }
 }

@@ -7,5 +7,7 @@ namespace Renlarex.OfficeLine.Data
         public string FieldName { get; set; }
         public ClauseParameterComparisonType ComparisonType { get; set; }
         public object Value { get; set; }
+        /// <summary>The upper bound of a Between clause.</summary>
+        public object Value2 { get; set; }
     }
 }

@@ -17,6 +17,9 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>Form used by the Wawi extension (169): device, company id and settings.</summary>
         public WawiMethods(GenericDevice device, short mandantId, PropertyManager properties) { _device = device; _mandantId = mandantId; }
 
+        /// <summary>The separator between document year and number (company property 59022); without a row, "-".</summary>
+        public string TrennzeichenBelegnummer => _man == null ? "-" : ConversionHelper.ToString(_man.PropertyManager.GetValue(59022) ?? "-");
+
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
 
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>

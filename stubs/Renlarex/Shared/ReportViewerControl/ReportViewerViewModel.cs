@@ -63,6 +63,11 @@ namespace Renlarex.Shared.ReportViewerControl
             }
         }
 
+        /// <summary>The same with the password as the host's credential holds it.</summary>
+        public void PrintReport(string endpoint, string userName, System.Security.SecureString password, string applicationId, string reportName,
+                                NamedParameters parameters, string language, bool asynchronus = false)
+            => PrintReport(endpoint, userName, (string)null, applicationId, reportName, parameters, language, asynchronus);
+
         /// <summary>Writes the last rendered report to the file (the format follows the file's extension).</summary>
         public void Export(string fullFilename) => Write(fullFilename);
 

@@ -1,6 +1,6 @@
 // Stand-in for the Renlarex host: document functions (Renlarex.OfficeLine.Wawi.BelegBasic.BelegFunctions). Deleting the
 // accounting (FiBu) side of a document removes its open items (the KHKOPHauptsatz/KHKOPNebensatz rows whose TAN is one of the FiBu handles)
-// and the document's FiBu handle.
+// and the document's FiBu handle. A document is locked (BelegSperre) while another connection holds its write semaphore.
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
@@ -8,6 +8,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
 {
     public static class BelegFunctions
     {
+        /// <summary>True when another connection holds the document's write lock (semaphore "Beleg (VK)"/"Beleg (EK)", key = BelID).</summary>
+        public static bool BelegSperre(Mandant man, Erfassungsart erfassungsart, int belId)
+        {
+            using (var sema = man.MultiUserServiceMain.AquireSemaphore(erfassungsart == Erfassungsart.Einkauf ? "Beleg (EK)" : "Beleg (VK)", belId.ToString(), Renlarex.Core.MultiUser.SemaphoreLockMode.Write))
+                return sema.Failed;
+        }
+
         public static bool DeletePelriroBeleg(Mandant man, Erfassungsart erfassungsart, int belId, int fibuHandle, int wareneinsatz, int warenbestand,
             int verrechneteAnzahlung, int verrechneteAnzahlungOhneLeistung, int varOhneLeistungFremdwaehrung, bool silent)
         {

@@ -59,12 +59,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         /// <summary>The first row matching the clause (column = value, ANDed), or null.</summary>
         public TItem GetItem(QueryParameterList clause) => GetList(clause).FirstOrDefault();
 
-        /// <summary>The rows matching the clause, in key order.</summary>
+        /// <summary>The rows matching the clause, in the clause's sort order, else in key order.</summary>
         public System.Collections.Generic.List<TItem> GetList(QueryParameterList clause)
         {
-            var cmd = _device.GenericConnection.NewCommand("SELECT * FROM " + _table + " WHERE "
-                + (clause.Count == 0 ? "1 = 1" : string.Join(" AND ", clause.Select((c, i) => c.Key + " " + QueryParameterList.Operator(clause.Comparison(i)) + " @p" + i))) + " ORDER BY " + string.Join(", ", _keys));
-            for (int i = 0; i < clause.Count; i++) GenericDevice.AddParameter(cmd, "p" + i, clause[i].Value);
+            var cmd = _device.GenericConnection.NewCommand("");
+            cmd.CommandText = "SELECT * FROM " + _table + " WHERE " + clause.ToWhere((name, value) => GenericDevice.AddParameter(cmd, name, value), "")
+                + " ORDER BY " + (clause.ToOrderBy("") ?? string.Join(", ", _keys));
             var list = new System.Collections.Generic.List<TItem>();
             using (var r = cmd.ExecuteReader())
                 while (r.Read()) list.Add(Read(r));

@@ -16,8 +16,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Artikel = new EntityTable<ArtikelItem>(device, "ELBELORArtikel", "Artikelnummer", "Mandant");
             ArtikelVarianten = new EntityTable<ArtikelVariantenItem>(device, "ELBELORArtikelVarianten", "Artikelnummer", "Mandant", "AuspraegungID");
             Lagerorte = new EntityTable<LagerorteItem>(device, "ELBELORLagerorte", "Mandant", "Lagerkennung");
-            VKBelege = new EntityTable<VKBelegeItem>(device, "KHKVKBelege", "BelID", "Mandant");
-            EKBelege = new EntityTable<EKBelegeItem>(device, "KHKEKBelege", "Mandant", "BelID");
+            VKBelege = new PpsRessourcenTable<VKBelegeItem, VKBelegeSet>(device, "KHKVKBelege", "BelID", "Mandant");
+            EKBelege = new PpsRessourcenTable<EKBelegeItem, EKBelegeSet>(device, "KHKEKBelege", "Mandant", "BelID");
+            Druckbelege = new EntityTable<DruckbelegeItem>(device, "ELBELORDruckbelege", "Druckbeleg", "Typ");
+            DruckbelegeD = new EntityTable<DruckbelegeDItem>(device, "ELBELORDruckbelegeD", "Druckbeleg", "Typ");
+            DruckbelegeA = new EntityTable<DruckbelegeAItem>(device, "ELBELORDruckbelegeA", "Druckbeleg", "Typ");
+            DruckbelegeKennzeichen = new EntityTable<DruckbelegeKennzeichenItem>(device, "ELBELORDruckbelegeKennzeichen", "Mandant", "BelID", "Typ", "Druckbeleg");
+            DruckprozesseBelegarten = new EntityTable<DruckprozesseBelegartenItem>(device, "ELBELORDruckprozesseBelegarten", "Druckprozess", "Typ", "Belegkennzeichen", "Formularvariante");
             VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
             EKBelegarten = new EntityTable<EKBelegartenItem>(device, "KHKEKBelegarten", "Kennzeichen");
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
@@ -45,8 +50,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<ArtikelItem> Artikel { get; }
         public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
         public EntityTable<LagerorteItem> Lagerorte { get; }
-        public EntityTable<VKBelegeItem> VKBelege { get; }
-        public EntityTable<EKBelegeItem> EKBelege { get; }
+        public PpsRessourcenTable<VKBelegeItem, VKBelegeSet> VKBelege { get; }
+        public PpsRessourcenTable<EKBelegeItem, EKBelegeSet> EKBelege { get; }
+        public EntityTable<DruckbelegeItem> Druckbelege { get; }
+        public EntityTable<DruckbelegeDItem> DruckbelegeD { get; }
+        public EntityTable<DruckbelegeAItem> DruckbelegeA { get; }
+        public EntityTable<DruckbelegeKennzeichenItem> DruckbelegeKennzeichen { get; }
+        public EntityTable<DruckprozesseBelegartenItem> DruckprozesseBelegarten { get; }
         public EntityTable<VKBelegartenItem> VKBelegarten { get; }
         public EntityTable<EKBelegartenItem> EKBelegarten { get; }
         public EntityTable<KontokorrentItem> Kontokorrent { get; }

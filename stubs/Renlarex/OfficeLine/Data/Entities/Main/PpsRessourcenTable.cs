@@ -1,5 +1,5 @@
-// Stand-in for the Renlarex host: the resource-list tables of MainEntities (PpsRessourcenkopf, PpsRessourcenPositionen),
-// whose GetList answers the host's typed sets.
+// Stand-in for the Renlarex host: the tables of MainEntities whose GetList answers a typed set (PpsRessourcenkopf,
+// PpsRessourcenPositionen, VKBelege, EKBelege).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Data.Entities.Main
