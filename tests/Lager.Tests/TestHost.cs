@@ -44,7 +44,12 @@ namespace Lager.Tests
                 var rc = Program.Main(new[] { "--db", file }.Concat(args).ToArray());
                 sw.WriteLine("rc=" + rc);
             }
-            finally { Console.SetOut(old); }
+            finally
+            {
+                Console.SetOut(old);
+                // the runner registers the plug-ins' handlers on every start
+                Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear();
+            }
             return sw.ToString();
         }
 
