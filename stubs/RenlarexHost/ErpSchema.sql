@@ -2831,3 +2831,6 @@ BEGIN
     UPDATE ELBELOREKBelege SET StatusDatum = NEW.StatusDatum, StatusBearbeiter = NEW.StatusBearbeiter WHERE Mandant = OLD.Mandant AND BelID = OLD.BelID;
 END
 GO
+-- 034 (production): resource heads of external production are left out of the variant lookups.
+ALTER TABLE ELBELORPpsRessourcenKopf ADD IstFremdfertigung smallint NULL
+GO

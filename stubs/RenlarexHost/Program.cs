@@ -229,6 +229,7 @@ namespace RenlarexHost
         private static int Invoke(Mandant man, List<string> allArgs)
         {
             invokeMandant = man;
+            Results.Clear();
             int rc = 0;
             var part = new List<string>();
             foreach (var a in allArgs.Concat(new[] { "--then" }))

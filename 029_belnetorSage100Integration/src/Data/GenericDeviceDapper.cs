@@ -33,10 +33,10 @@ namespace belnetor.Sage100.Integration.Data
         public static IEnumerable<string> QueryString(this GenericDevice device, string sql, object param = null, bool buffered = true)
             => device.RealConnection().Query<string>(sql, param, device.RealTransaction(), buffered);
 
-        /// <summary>additionalParameters are added to the parameters taken from param.</summary>
+        /// <summary>additionalParameters are added to the parameters taken from param (an entity's user-defined fields too).</summary>
         public static int Execute(this GenericDevice device, string sql, object param = null, Dictionary<string, object> additionalParameters = null, int? commandTimeout = null)
         {
-            object parameters = additionalParameters == null ? param : param.GetDynamicParameters(additionalParameters);
+            object parameters = additionalParameters == null && !(param is UserDefinedFieldEntityBase) ? param : param.GetDynamicParameters(additionalParameters);
             return device.RealConnection().Execute(sql, parameters, device.RealTransaction(), commandTimeout);
         }
 

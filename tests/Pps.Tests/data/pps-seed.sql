@@ -13,3 +13,10 @@ ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_IstZusatzVerbrauch smallint 
 -- company settings of the total completion: material, work place and external feedback booked automatically (-1)
 DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft IN (59005, 59011) AND Jahr = 0 AND PartnerId = '*';
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 59005, 0, '*', '-1'), (1, 59011, 0, '*', '-1');
+-- the definitions of those user fields (class abaPpsRueckmeldung)
+DELETE FROM USysClassFields WHERE Class = 'abaPpsRueckmeldung';
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+ ('abaPpsRueckmeldung', 'USER_Bemerkung', 1, 'Bemerkung', 255, -1, 0, 0, 0),
+ ('abaPpsRueckmeldung', 'USER_ErfassungsTyp', 2, 'ErfassungsTyp', 2, -1, 0, 0, 0),
+ ('abaPpsRueckmeldung', 'USER_IstRuesten', 2, 'IstRuesten', 2, -1, 0, 0, 0),
+ ('abaPpsRueckmeldung', 'USER_IstZusatzVerbrauch', 2, 'IstZusatzVerbrauch', 2, -1, 0, 0, 0);

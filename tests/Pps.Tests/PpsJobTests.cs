@@ -1,0 +1,118 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Integration.Pps;
+using belnetor.Shared;
+using belnetor.Shared.Data;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Xunit;
+
+namespace Pps.Tests
+{
+    public class PpsJobTests
+    {
+        private static readonly string[] Seeds = { "vpps10.sql", "pps-seed.sql" };
+        private static string[] Plugins => new[] { "--plugin", typeof(belnetor.Sage100.Integration.Tools).Assembly.Location, "--plugin", typeof(FaBelegManager).Assembly.Location };
+
+        private static ArtikelItem Artikel(Mandant man, string nr) => ArtikelData.Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), man.Id, nr, false);
+
+        // CORE-37: a production order for P-100 is created from its released bill of resources (variant 1) and saved.
+        [Fact]
+        public void FertigungsAuftrag_CreateSave()
+        {
+            var db = TestHost.NewFile(Seeds);
+            var output = TestHost.Run(db, Plugins.Concat(new[] { "invoke", "belnetor.Sage100.Integration.Pps.FertigungsAuftragProvider.Create", "P-100", "0", "1", "false",
+                "--then", "belnetor.Sage100.Integration.Pps.FertigungsAuftragProvider.Save", "$1", "true", "true", "false", "true" }).ToArray());
+            Assert.Contains("Save = True", output);
+            Assert.Equal(1, TestHost.Scalar<int>(db, "select count(*) from ELBELORPpsFaBelege where BelID <> 1001 and Artikelnummer = 'P-100' and Variante = '1' and Zeichnungsnummer = 'Z-100'"));
+            using (var man = TestHost.Open(db))
+            {
+                Assert.False(FertigungsAuftragProvider.AuftragBeendet(man, 1001));
+                Assert.Equal("P-100", new FaBelegManager().GetFaBeleg(man, 1001).Artikelnummer);
+            }
+        }
+
+        // CORE-38: a material withdrawal of 4 x M-200 from bin 1 for order 1001 is created and posted.
+        [Fact]
+        public void Rueckmeldung_MaterialPosted()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var man = TestHost.Open(db))
+            {
+                var artikel = Artikel(man, "M-200");
+                var rm = RueckmeldungProvider.CreateRueckmeldung(man, 1001, 2, artikel, artikel.Varianten.First(), new MengePositionItem { Artikelnummer = "M-200", LagerPlatzId = 1, MengeBasis = 4 });
+                Assert.Equal(2001, rm.BelegPositionsHandle);
+                RueckmeldungProvider.SaveRueckmeldungen(man, new List<Rueckmeldung> { rm });
+                Assert.Equal(4m, RueckmeldungProvider.GetGemeldeteMenge(man, 1001, 2001, 2, new int[0]));
+                Assert.Equal(96m, man.MainDevice.QueryFirstOrDefault<decimal>("select Bestand from ELBELORLagerplatzbestaende where BestandsID = 1001"));
+            }
+        }
+
+        // CORE-39: the total completion of 10 pieces reports the work step and the order's quantity in one batch.
+        [Fact]
+        public void GesamtRueckmeldung_Execute()
+        {
+            var db = TestHost.NewFile(Seeds);
+            var output = TestHost.Run(db, Plugins.Concat(new[] { "invoke", "belnetor.Sage100.Integration.Pps.FaBelegManager.new",
+                "--then", "$1.PrepareGesamtRueckmeldung", "1001", "10", "false", "false", "--then", "$2.Execute" }).ToArray());
+            Assert.Contains("IstMenge=10", output);
+            Assert.Equal(10m, TestHost.Scalar<decimal>(db, "select sum(Menge) from ELBELORPpsRueckmeldungen where BelID = 1001 and BelPosID = 2002"));
+        }
+
+        // CORE-40: the released resource variant of an article, its resource positions, and the order positions by work step.
+        [Fact]
+        public void Ressourcen_Lookups()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seeds)))
+            {
+                Assert.Equal("1", PpsRessourcenProvider.GetPpsRessourcenKopfVariante1(man, "P-100", 0));
+                Assert.Equal(new[] { 1, 2 }, PpsRessourcenProvider.GetRessourcen(man, "P-100", 0, "1").Select(r => r.Position).OrderBy(p => p).ToArray());
+                Assert.Equal(2002, PpsDataFunctions.GetBelegPositionsHandleAG(man, 1001, "MONT"));
+            }
+        }
+
+        // CORE-41: on a feedback update its user fields are stored under the feedback's id; on deletion they go too.
+        [Fact]
+        public void RueckmeldungUserFields_UpdateDelete()
+        {
+            var db = TestHost.NewFile(Seeds);
+            GarritixDefinitionManager.Register(new GarritixHandler());
+            try
+            {
+                using (var man = TestHost.Open(db))
+                {
+                    var rm = RueckmeldungProvider.CreateRueckmeldung(man, 1001, 1);
+                    rm.RueckmeldungsHandle = 77;
+                    RueckmeldungUserFieldsData.Get(man, rm).UserDefinedFields["USER_Bemerkung"].Value = "Nacharbeit";
+                    var bag = new ParameterBag();
+                    bag.ObjectValues["Rueckmeldung"] = rm;
+                    Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_UPDATE, new GarritixContextParameterBag(bag)));
+                    Assert.Equal("Nacharbeit", man.MainDevice.QueryFirstOrDefault<string>("select USER_Bemerkung from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
+                    Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_LOESCHEN, new GarritixContextParameterBag(bag)));
+                    Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
+                }
+            }
+            finally { GarritixDefinitionManager.Clear(); }
+        }
+    
+        // 034 rules: feedback codes map to their types (AR and MA are both material, read back as MA), an unknown code is
+        // refused; a material withdrawal of quantity 0 gives no feedback, one of a stock-kept article without a bin is refused.
+        [Fact]
+        public void Rueckmeldung_Rules()
+        {
+            Assert.Equal(2, PpsKonstanten.RueckmeldungsTypFromKennzeichen("ar"));
+            Assert.Equal("MA", PpsKonstanten.RueckmeldungsKennzeichenFromTyp(2));
+            Assert.Throws<ArgumentOutOfRangeException>(() => PpsKonstanten.RueckmeldungsTypFromKennzeichen("XX"));
+            using (var man = TestHost.Open(TestHost.NewFile(Seeds)))
+            {
+                var artikel = Artikel(man, "M-200");
+                Assert.Null(RueckmeldungProvider.CreateRueckmeldung(man, 1001, 2, artikel, artikel.Varianten.First(), new MengePositionItem { LagerPlatzId = 1, MengeBasis = 0 }));
+                Assert.Throws<InvalidOperationException>(() => RueckmeldungProvider.CreateRueckmeldung(man, 1001, 2, artikel, artikel.Varianten.First(), new MengePositionItem { MengeBasis = 1 }));
+            }
+        }
+    }
+}
