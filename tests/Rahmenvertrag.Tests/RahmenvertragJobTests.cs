@@ -1,0 +1,57 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Integration.Rahmenvertrag;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Xunit;
+
+namespace Rahmenvertrag.Tests
+{
+    public class RahmenvertragJobTests
+    {
+        private const string Seed = "rv-seed.sql";
+
+        private static RahmenvertragItem Vertrag(string kto, string artikel, decimal menge) => new RahmenvertragItem
+        {
+            Kto = kto, Typ = "VK", Artikelnummer = artikel, Rahmenmenge = menge, Rahmenpreis = 0.15m, Bezeichnung1 = "Vertrag " + artikel,
+            Vertragsbeginn = new DateTime(2026, 1, 1), Vertragsende = new DateTime(2026, 12, 31), Aktiv = true
+        };
+
+        // CORE-44: a framework contract for 200 x S-400 becomes a contract confirmation (VRV) with its text and article
+        // position and is stored with the contract; the stored contract of S-300 still covers 380 pieces for new orders.
+        [Fact]
+        public void Rahmenvertrag_CreateInsertAndReferences()
+        {
+            var db = TestHost.NewFile(Seed);
+            using (var man = TestHost.Open(db))
+            {
+                var belege = RahmenvertragManager.CreateRahmenvertraege(man, new List<RahmenvertragItem> { Vertrag("D10000", "S-400", 200) });
+                Assert.Single(belege);
+                RahmenvertragManager.InsertBelege(man, belege, false);
+                Assert.Equal(200m, man.MainDevice.QueryFirstOrDefault<decimal>("select Rahmenmenge from ELBELORRahmenvertrag where Artikelnummer = 'S-400'"));
+                Assert.Equal(1, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from KHKVKBelege where Belegkennzeichen = 'VRV' and A0Empfaenger = 'D10000'"));
+
+                var refs = RahmenvertragManager.GetRahmenReferences(man, Erfassungsart.KHKVK, "D10000", "S-300", 0, new DateTime(2026, 6, 1), 450);
+                Assert.Equal(900, refs.Single().RahmenId);
+                Assert.Equal(380m, refs.Single().MengeBasis);
+            }
+        }
+
+        // 036 rules: a contract without quantity makes no document; a contract for an unknown account is reported on the
+        // item and the whole creation fails.
+        [Fact]
+        public void Rahmenvertrag_Rules()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seed)))
+            {
+                Assert.True(RahmenvertragManager.TryCreateRahmenvertraege(man, new List<RahmenvertragItem> { Vertrag("D10000", "S-400", 0) }, out var belege));
+                Assert.Empty(belege);
+                var falsch = Vertrag("D99999", "S-400", 10);
+                Assert.False(RahmenvertragManager.TryCreateRahmenvertraege(man, new List<RahmenvertragItem> { falsch }, out belege));
+                Assert.False(string.IsNullOrEmpty(falsch.BelegCreationFailedFehler));
+                Assert.ThrowsAny<Exception>(() => RahmenvertragManager.CreateRahmenvertraege(man, new List<RahmenvertragItem> { Vertrag("D99999", "S-400", 10) }));
+            }
+        }
+    }
+}
