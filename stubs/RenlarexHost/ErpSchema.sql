@@ -2834,3 +2834,10 @@ GO
 -- 034 (production): resource heads of external production are left out of the variant lookups.
 ALTER TABLE ELBELORPpsRessourcenKopf ADD IstFremdfertigung smallint NULL
 GO
+-- 037 (reservations): inventory movement types, the receipt movement type of a document type
+ALTER TABLE ELBELORLagerbewegungsarten ADD Inventurbuchung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
+GO

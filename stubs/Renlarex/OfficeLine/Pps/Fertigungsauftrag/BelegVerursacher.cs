@@ -6,5 +6,6 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 {
     public class BelegVerursacher : BedarfVerursacherBasis
     {
+        public decimal Menge { get; set; }
     }
 }
