@@ -288,5 +288,34 @@ namespace Print.Tests
                 Assert.True(cancel);
             }
         }
+    
+        // 012 export of one document: a document type whose export mode is "no export" counts as done without printing;
+        // with "always" the export reads the extended print settings (054's abaErwDrucksteuerungGrundlagen, not in this
+        // build) and reports failure.
+        [Fact]
+        public void PrintFunctionsAbf_ExportModus()
+        {
+            var db = TestHost.NewFile(Print012Seed);
+            using (var man = TestHost.Open(db))
+            {
+                var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(4801));
+                var print = new PrintFunctionsAbf();
+                print.New(man, beleg);
+                WithPrintDir(_ => { Assert.True(print.ExportToFile(1)); return null; }, out var printed);
+                Assert.Empty(printed);
+            }
+            using (var man = TestHost.Open(db))
+            {
+                // a type of its own: 011 caches a document type's user fields for the life of the process
+                man.MainDevice.Execute("insert into ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_ExportModus) values ('VFX', 'Rechnung Export', 1)");
+                man.MainDevice.Execute("update ELBELORVKBelege set Belegkennzeichen = 'VFX' where BelID = 4802");
+                var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(4802));
+                var print = new PrintFunctionsAbf();
+                print.New(man, beleg);
+                Assert.False(print.ExportToFile(1));
+            }
+        }
     }
 }
