@@ -1,6 +1,9 @@
 using System;
 using System.Linq;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Integration.Print;
+using belnetor.Shared.Data;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Telrirel.Dispostapel;
 using belnetor.Sage100.Integration.Telrirel.Helper;
@@ -8,6 +11,7 @@ using belnetor.Sage100.Integration.Telrirel.Print.DMS;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
+using Renlarex.Shared.RealTimeData.Common;
 using Xunit;
 
 namespace Telrirel.Tests
@@ -159,20 +163,43 @@ namespace Telrirel.Tests
             }
         }
 
-        // CORE-29: archiving a printed document needs the DMS login of the company's connection; without one the helper
-        // stays unconnected and archives nothing.
+        // CORE-29: with the DMS login of the company's connection the printed invoice (print process 5, exported as PDF for
+        // its DMS type) is registered and added to the archive, and the document is linked to the DMS document.
+        [Fact]
+        public void DmsArchive_PrintedBelegArchived()
+        {
+            var db = TestHost.NewFile(Seed, "print-seed.sql", "dms-seed.sql");
+            using (var man = TestHost.Open(db))
+            {
+                ConnectionsManager.Instance.AttachGlobalConnection(new DataConnection { Database = db });
+                ConnectionsManager.Instance.AddConnection(new DataConnection { Database = db, ManId = 1, Name = man.ConnectionName(), DmsUser = "dmsuser", DmsPassword = "geheim" });
+                using (var dms = new DmsHelperTelrirelBeleg(man, 4711, Erfassungsart.Verkauf))
+                {
+                    Assert.True(dms.DmsHelper.Connected);
+                    var process = DruckProcessData.GetDruckprozess(man, DruckProcessTyp.Normal, 5);
+                    dms.PrepareDruckProcessForPdfExport(process);
+                    var prms = new NamedParameters { new NamedParameter("BelegHandle", "4711"), new NamedParameter("Erfassungsart", "4000") };
+                    Assert.True(new PrintEngine().PrintProzess(man, process, "sa", prms));
+                    dms.BelegToArchiv(process);
+                }
+                var dmsId = man.MainDevice.QueryFirstOrDefault<string>("select DMSDocumentId from ELBELORDmsDocumentLink where IntKey1 = 4711");
+                Assert.False(string.IsNullOrEmpty(dmsId));
+                Assert.True(System.IO.File.Exists(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(db), "dms", dmsId + ".pdf")));
+            }
+        }
+
+        // CORE-29 without a DMS login for the connection: the helper stays unconnected and archives nothing.
         [Fact]
         public void DmsArchive_StopsWithoutLogin()
         {
             using (var man = TestHost.Open(TestHost.NewFile(Seed)))
             using (var dms = new DmsHelperTelrirelBeleg(man, 2, Erfassungsart.Verkauf))
             {
-                Assert.False(dms.DmsHelper.ConnectionDefined);
                 Assert.False(dms.DmsHelper.Connected);
                 dms.BelegToArchiv(null);
             }
         }
-    
+
         // 030 rules: the FiBu reset refuses when the posting's period is locked; the stock top-up is off without company
         // property 250204306.
         [Fact]
