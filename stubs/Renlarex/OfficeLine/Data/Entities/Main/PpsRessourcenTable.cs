@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host: the tables of MainEntities whose GetList answers the host's typed sets (resource lists
-// PpsRessourcenkopf, PpsRessourcenPositionen; batches Chargen).
+// PpsRessourcenkopf, PpsRessourcenPositionen; batches Chargen; documents VKBelege, EKBelege).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Data.Entities.Main
