@@ -22,4 +22,7 @@ Public Enum TrackingEventType As Int16
     VerbundLoeschen
     CreateIntermandanten
     Import
+    TransferPositionAsPalPos
+    TransferReferenceAsPallet
+    DummyManager
 End Enum

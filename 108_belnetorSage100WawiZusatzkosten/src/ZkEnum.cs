@@ -57,6 +57,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten
             /// the cost dialog is shown before saving.
             /// </summary>
             BelegartOhneZusatzkosten = 0,               //das Feld ist unsichtbar
+            Kein = BelegartOhneZusatzkosten,
+            Off = BelegartOhneZusatzkosten,
             BelegartMitZusatzkostenDialogOptional = 1,  //das Feld ist sichtbar, es wird auch kein Dialog zum Speichern von Zusatzkosten gezeigt
             BelegartMitZusatzkostenDialogBeforeSave = 2 //das Feld ist sichtbar, der Dialog zum Speichern von Zusatzkosten wird vor dem Speichern des Belegs gezeigt
         }
@@ -124,7 +126,10 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten
             KeineZuordnung=0,
             BelegZuBeleg=1,
             BelegZuFa=2,
-            BelegZuChargenkosten=3
+            BelegZuChargenkosten=3,
+            // cost types without an assignment are calculated and added automatically
+            Unbestimmt = KeineZuordnung,
+            Automatisch = KeineZuordnung
         }
 
         public enum ZusatzkostenBelegartWirkung
@@ -140,7 +145,9 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten
         public enum SaveMode
         {
             Standard = 0,
-            Archive = 1
+            Archive = 1,
+            Datenbank = Standard,
+            Archiv = Archive
         }
 
         /// <summary>

@@ -29,10 +29,7 @@ using System.Reflection;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData;
 using belnetor.Sage100.Wawi.Zusatzkosten.Properties;
-using belnetor.Sage100.Integration.Wawi;
 using belnetor.Sage100.Integration.Telrirel;
-using belnetor.OfficeLine.Integration.Calculation;
-using belnetor.OfficeLine.Integration.Tools;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.GARRITIX
 {

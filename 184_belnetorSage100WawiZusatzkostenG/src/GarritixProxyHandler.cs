@@ -151,7 +151,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.GARRITIX
                             TraceLog.LogVerbose($"DataContainer für Zusatzkosten '{itemZk.Kostenart}' hinzugefügt");
                         }
 
-                        context.DataContainer.SetChild(dc, dataContainerChildName);
+                        garritixContext.DataContainer.SetChild(dc, dataContainerChildName);
                         TraceLog.LogVerbose($"DataContainerSet für Zusatzkosten '{dataContainerChildName}' hinzugefügt");
                         #endregion
                     }
@@ -175,7 +175,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.GARRITIX
                         value = JsonConvert.SerializeObject(zkManager);
                     }
 
-                    context.DataContainer.Fill(key, value);
+                    garritixContext.DataContainer.Fill(key, value);
                 }
                 #endregion
 
@@ -196,7 +196,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.GARRITIX
                         value = JsonConvert.SerializeObject(belegReferenzenHelper);
                     }
 
-                    context.DataContainer.Fill(key, value);
+                    garritixContext.DataContainer.Fill(key, value);
                 }
                 #endregion
 

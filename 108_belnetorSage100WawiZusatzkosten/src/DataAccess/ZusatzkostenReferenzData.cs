@@ -2,14 +2,12 @@ using System.Collections.Generic;
 using System.Linq;
 
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Utils;
 using belnetor.Sage100.Wawi.Zusatzkosten.Entities;
 
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
-using AccessTools = belnetor.Sage100.Integration.Data.AccessTools;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
 {

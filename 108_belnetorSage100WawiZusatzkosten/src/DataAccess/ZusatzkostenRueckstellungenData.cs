@@ -370,14 +370,14 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
         /// These statements are built once, on the first use of the class, from the item types'
         /// members. The ID column is left out of the insert so the database generates it.
         /// </summary>
-        private static readonly string InsertStatement1 = SqlBuilder.GetSqlInsertString(new ZusatzkostenRueckstellungenItem(), Table1, ignoreList: new string[] { "ID" });
+        private static readonly string InsertStatement1 = SqlBuilder.GetSqlInsertString(new ZusatzkostenRueckstellungenItem(), Table1, ignoreProperties: "ID");
         private static readonly string SelectStatement1 = SqlBuilder.GetSqlSelectString(new ZusatzkostenRueckstellungenItem(), Table1, Clause);
-        private static readonly string UpdateStatement1 = SqlBuilder.GetSqlUpdateString(new ZusatzkostenRueckstellungenItem(), Table1, Clause, keyFields: "ID");
+        private static readonly string UpdateStatement1 = SqlBuilder.GetSqlUpdateString(new ZusatzkostenRueckstellungenItem(), Table1, Clause, ignoreProperties: "ID");
         private static readonly string DeleteStatement1 = $"DELETE FROM {Table1} WHERE {Clause}";
 
-        private static readonly string InsertStatement2 = SqlBuilder.GetSqlInsertString(new TZusatzkostenRueckstellungenItem(), Table2, ignoreList: new string[] { "ID" });
+        private static readonly string InsertStatement2 = SqlBuilder.GetSqlInsertString(new TZusatzkostenRueckstellungenItem(), Table2, ignoreProperties: "ID");
         private static readonly string SelectStatement2 = SqlBuilder.GetSqlSelectString(new TZusatzkostenRueckstellungenItem(), Table2, Clause);
-        private static readonly string UpdateStatement2 = SqlBuilder.GetSqlUpdateString(new TZusatzkostenRueckstellungenItem(), Table2, Clause, keyFields: "ID");
+        private static readonly string UpdateStatement2 = SqlBuilder.GetSqlUpdateString(new TZusatzkostenRueckstellungenItem(), Table2, Clause, ignoreProperties: "ID");
         private static readonly string DeleteStatement2 = $"DELETE FROM {Table2} WHERE {Clause}";
     }
 }

@@ -1,6 +1,5 @@
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Wawi.Chargenkosten.Containers;
 using belnetor.Sage100.Wawi.Chargenkosten.DataAccess;
 using belnetor.Sage100.Wawi.Chargenkosten.Entities;
 using belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.BelegZuordnung;

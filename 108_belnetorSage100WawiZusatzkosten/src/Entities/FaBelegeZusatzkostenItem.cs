@@ -5,15 +5,8 @@ using Convert = System.Convert;
 using Renlarex.OfficeLine.Engine.Data.SqlClient;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.OfficeLine.Wawi.Tools.Validation;
-using belnetor.Sage100.Integration.Pelriro.Buchungsautomat;
-using belnetor.Sage100.Integration.BuchungsautomatPelriro.DataAccess;
 using belnetor.Shared.Data;
-using belnetor.Sage100.Wawi.Zusatzkosten.Enums;
-using ZkEnum = belnetor.Sage100.Wawi.Zusatzkosten.Enums;
 using belnetor.Sage100.Wawi.Chargenkosten.DataAccess;
-using belnetor.Sage100.Wawi.Chargenkosten.Enums;
-using belnetor.Sage100.Wawi.Chargenkosten.Entities.Global;
-using belnetor.Shared.Validation;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
 {

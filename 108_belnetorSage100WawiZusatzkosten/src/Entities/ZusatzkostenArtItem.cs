@@ -1,7 +1,7 @@
 using System;
 using belnetor.Shared.Data;
 using belnetor.Sage100.Wawi.Zusatzkosten.Helper;
-using static belnetor.Sage100.Wawi.Zusatzkosten.Entities.ZkEnum;
+using static belnetor.Sage100.Wawi.Zusatzkosten.ZkEnum;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities;
 

@@ -1,8 +1,5 @@
 using belnetor.Sage100.Integration;
-using belnetor.Sage100.Integration.ApplicationObjects.Beleg;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Rule.Beleg;
-using belnetor.Sage100.Wawi.Zusatzkosten.Data;
 using belnetor.Sage100.Wawi.Zusatzkosten.DataAccess;
 using belnetor.Sage100.Wawi.Zusatzkosten.Extensions;
 using belnetor.Sage100.Wawi.Zusatzkosten.Helper;
@@ -190,6 +187,11 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
             get { return _zusatzkostenSplit ?? (_zusatzkostenSplit = new ZusatzkostenSplitCollection(this)); }
         }
         #endregion
+
+        /// <summary>
+        /// Name of the data-container field that carries the item as JSON (GARRITIX proxy container); holds no value itself.
+        /// </summary>
+        public string JsonText => null;
 
         #region ZusatzkostenArt
         public ZusatzkostenArtItem ZusatzkostenArt

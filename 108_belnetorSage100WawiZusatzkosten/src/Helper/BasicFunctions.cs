@@ -7,8 +7,6 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Pelriro.Buchungsautomat;
 using Positionstyp = Renlarex.OfficeLine.Wawi.Tools.Positionstyp;
 using Erfassungsart = Renlarex.OfficeLine.Wawi.Tools.Erfassungsart;
-using ArtikelVerwaltung = Renlarex.OfficeLine.Wawi.Tools.ArtikelVerwaltung;
-using Lagereinheit = Renlarex.OfficeLine.Wawi.Tools.Lagereinheit;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Data;
@@ -837,7 +835,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
         /// count gives 1/3. Units that cannot be resolved add nothing. A mindestgewichtVE other
         /// than zero replaces the unit's gross weight.
         /// </summary>
-        internal static decimal CalcBelegPositionVeUmlageBasis(Mandant man, BelegPosition pos, ZkEnum.ZusatzkostenUmlageverfahren umlageverfahren, decimal mindestgewichtVE)
+        internal static decimal CalcBelegPositionVeUmlageBasis(Mandant man, BelegPosition pos, ZkEnum.ZusatzkostenUmlageverfahren umlageverfahren, decimal mindestgewichtVE = 0)
         {
             decimal betrag = new decimal();
 

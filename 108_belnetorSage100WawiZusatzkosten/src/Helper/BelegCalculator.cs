@@ -457,7 +457,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 _rahmenvertraegeList.Clear();
 
                 // mit OfficeLine-Prof/-Prem (und DE oder EN) gibt es Rahmenverträge
-                if (!LicenseService.LicenseInfo.OptionAvailable(LicenseOptionsWawi.OlRahmenvertrag))
+                if (!Renlarex.Licensing.OfficeLine.LicenseService.LicenseInfo.OptionAvailable(LicenseOptionsWawi.OlRahmenvertrag))
                     return;
 
                 foreach (BelegPosition belegPos in beleg.Positionen)

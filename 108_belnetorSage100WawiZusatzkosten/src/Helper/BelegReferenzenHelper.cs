@@ -1729,7 +1729,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
         {
             // Only calculated cost types (Zuordnungsart Unbestimmt) with a non-zero total are
             // touched. They are set to 0 and marked manual.
-            var zkItmR = zk.Where(c => c.ZusatzkostenArt.Zuordnungsart == ZusatzkostenArtZuordnungsart.Unbestimmt
+            var zkItmR = zk.Where(c => c.ZusatzkostenArt.Zuordnungsart == ZkEnum.ZusatzkostenZuordnungsarten.Unbestimmt
                 && c.ZusatzkostenArt.Rechnungskostenart == kostenart
                 && c.GesamtBetragEw != decimal.Zero).ToList();
             if (!zkItmR.Any()) return;

@@ -116,7 +116,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
             if (errors == null) errors = new ApplicationStateInfo();
 
             // Initialisiere Lizenz
-            if (license.bInit(man, (int)securityApp, SecurityAppName(securityApp), SecVersionMajor, SecVersionMinor, SecVersionRevision,
+            if (license.bInit(man, (short)securityApp, SecurityAppName(securityApp), SecVersionMajor, SecVersionMinor, SecVersionRevision,
                               SecDemoDays, SecClient, SecVersionArt, SecLimitText, licErrors) == false)
             {
                 // With silent validation a failed bInit does not stop here. bRead still runs and

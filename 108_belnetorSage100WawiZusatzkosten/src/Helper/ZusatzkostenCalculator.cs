@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 
 using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 
 

@@ -211,7 +211,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                     {
                         bool vorhandeneZkVorhanden = false;
 
-                        if (zkArt.Zuordnungsart != ZkEnum.Zuordnungsart.Automatisch)
+                        if (zkArt.Zuordnungsart != ZkEnum.ZusatzkostenZuordnungsarten.Automatisch)
                             continue;
 
                         // Prüfen ob es schon Zusatzkosten gibt
@@ -312,7 +312,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                         {
                             switch (zkItem.ZusatzkostenArt.Zuordnungsart)
                             {
-                                case ZkEnum.Zuordnungsart.Automatisch:
+                                case ZkEnum.ZusatzkostenZuordnungsarten.Automatisch:
                                     break;
                                 default:
                                     continue;
@@ -389,7 +389,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                             {
                                 bool zkArtNeu = false;
 
-                                if (zkArt.Zuordnungsart != ZkEnum.Zuordnungsart.Automatisch)
+                                if (zkArt.Zuordnungsart != ZkEnum.ZusatzkostenZuordnungsarten.Automatisch)
                                     continue;
 
                                 switch (zkArt.Preisfindung)

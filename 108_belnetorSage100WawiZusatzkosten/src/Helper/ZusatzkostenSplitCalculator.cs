@@ -3,6 +3,7 @@ using belnetor.Sage100.Wawi.Zusatzkosten.DataAccess;
 using belnetor.Sage100.Wawi.Zusatzkosten.Entities;
 using belnetor.Sage100.Wawi.Zusatzkosten.Properties;
 using belnetor.Shared.FromSage;
+using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
@@ -204,7 +205,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                     if (position.Mengenart == ArtikelMengenart.Menge)
                         UmlageBasis = position.Menge;
                     else
-                        UmlageBasis = ArtikelMengen.Transform(position.MengeBasis, MengeVkUmrechnung, false, MengeVkNks);
+                        UmlageBasis = ArtikelMengen.Transform(position.MengeBasis, MengeVkUmrechnung, false, MengeVkNks, 0);
                     break;
 
                 default:
@@ -319,7 +320,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 // The amount is rounded to the currency precision, e.g. 33.3333 with 2 places
                 // becomes 33.33.
                 if (betragEW != decimal.Zero)
-                    betragEW = Renlarex.Core.Tools.Mathematic.Round(betragEW, WaehrungNks);
+                    betragEW = Mathematic.Round(betragEW, WaehrungNks);
 
                 zkSplitItem.BetragEW = betragEW;
             }
@@ -379,7 +380,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
         {
             decimal betrag = zkSplitItem.BetragEW;
             if (betrag != decimal.Zero)
-                betrag = Renlarex.Core.Tools.Mathematic.Round(betrag, WaehrungNks);
+                betrag = Mathematic.Round(betrag, WaehrungNks);
 
             // A factor of 0 means the costs cannot be allocated, so the entered amount does not
             // change the parent total.

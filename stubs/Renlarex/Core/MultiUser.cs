@@ -14,6 +14,7 @@ namespace Renlarex.Core.MultiUser
         Wait = 3,
         NoWait = 4,
         UseIt = 5,
+        NonBlocking = NoWait,
         Write = Exclusive,
         LockWait = Wait,
         SingleUserAccess = Exclusive
@@ -43,6 +44,9 @@ namespace Renlarex.Core.MultiUser
         public bool Disposed { get; private set; }
         internal int _ownerId;
         internal string LockUserName;
+
+        /// <summary>Gives the semaphore back (as Dispose).</summary>
+        public void Release() => Dispose();
 
         public void Dispose()
         {

@@ -120,6 +120,13 @@ namespace Renlarex.OfficeLine.Engine
         public Benutzer Benutzer { get; }
         public ParameterBag ParameterBag { get; set; } = new ParameterBag();
         public PropertyManager PropertyManager { get; }
+
+        /// <summary>The standard journal (Buchungskreis) of the company's accounting: company property 59021, default 1.</summary>
+        public short GetStandardJournal(bool fibu, bool kostenrechnung)
+        {
+            var v = PropertyManager.GetValue(59021);
+            return v == null ? (short)1 : Renlarex.Core.Tools.ConversionHelper.ToInt16(v);
+        }
         public PeriodenManager PeriodenManager => _periodenManager ?? (_periodenManager = new PeriodenManager(this));
         public WaehrungsManager WaehrungsManager => _waehrungsManager ?? (_waehrungsManager = new WaehrungsManager(this));
         public UmsatzsteuerManager UmsatzsteuerManager => new UmsatzsteuerManager(this);
@@ -264,6 +271,20 @@ namespace Renlarex.OfficeLine.Engine
         public UserDefinedField this[string name] => Find(f => string.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase));
 
         public bool Contains(string name) => this[name] != null;
+
+        /// <summary>The same fields keyed by name (a missing name throws, as the host's keyed collection).</summary>
+        public static explicit operator System.Collections.ObjectModel.KeyedCollection<string, UserDefinedField>(UserDefinedFieldCollection c)
+        {
+            var k = new KeyedFields();
+            foreach (var f in c) k.Add(f);
+            return k;
+        }
+
+        private class KeyedFields : System.Collections.ObjectModel.KeyedCollection<string, UserDefinedField>
+        {
+            public KeyedFields() : base(StringComparer.OrdinalIgnoreCase) { }
+            protected override string GetKeyForItem(UserDefinedField item) => item.Name;
+        }
 
         /// <summary>Takes the values of the fields of <paramref name="source"/> (fields missing here are added).</summary>
         public void Overwrite(UserDefinedFieldCollection source, string[] ignore, bool onlyExisting)

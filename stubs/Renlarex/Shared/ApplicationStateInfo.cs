@@ -96,6 +96,15 @@ namespace Renlarex.OfficeLine.Shared
         public ApplicationStateInfoItem AppendWarningWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem AppendInformation(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Information);
 
+        public ApplicationStateInfoItem AppendException(Exception ex, string description)
+        {
+            var item = Append(25020, description, ex.Source, ApplicationStateSeverity.Error);
+            item.Detail = ex.ToString();
+            return item;
+        }
+
+        public ApplicationStateInfoItem Add(int number, string description, string source, ApplicationStateSeverity severity) => Append(number, description, source, severity);
+
         public ApplicationStateInfoItem AppendException(Exception ex)
         {
             var item = Append(25020, ex.Message, ex.Source, ApplicationStateSeverity.Error);

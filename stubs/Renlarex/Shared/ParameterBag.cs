@@ -33,6 +33,11 @@ namespace Renlarex.OfficeLine.Shared
         public bool ExistParameter(string key) => _types.ContainsKey(key);
         public TypeCode GetParameterType(string key) => _types[key];
 
+        public void Clear()
+        {
+            foreach (var k in Keys) RemoveParameter(k);
+        }
+
         public void RemoveParameter(string key)
         {
             if (!_types.TryGetValue(key, out var t)) return;

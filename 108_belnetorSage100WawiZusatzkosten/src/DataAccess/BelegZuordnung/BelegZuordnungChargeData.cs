@@ -1,4 +1,5 @@
 using System;
+using Renlarex.Core.Data;
 using System.Collections.Generic;
 using belnetor.Chargenkosten.Entities;
 using belnetor.Sage100.Wawi.Chargenkosten.Data;

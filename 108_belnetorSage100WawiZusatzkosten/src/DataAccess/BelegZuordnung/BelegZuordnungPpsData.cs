@@ -5,6 +5,7 @@ using belnetor.Shared.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using System;
+using Renlarex.Core.Data;
 using System.Collections.Generic;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.BelegZuordnung

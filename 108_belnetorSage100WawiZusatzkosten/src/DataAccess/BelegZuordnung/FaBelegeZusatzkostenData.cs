@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using Renlarex.OfficeLine.Engine;
 using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.Zusatzkosten.Entities;
 using belnetor.Sage100.Wawi.Zusatzkosten.Entities.BelegZuordnung;
 using Renlarex.OfficeLine.Data;
 using belnetor.Shared.Data;

@@ -1,5 +1,6 @@
   using Renlarex.OfficeLine.Shared;
 using System;
+using Renlarex.Core.Data;
 using Convert = System.Convert;
 using System.Collections.Generic;
 using System.Data;

@@ -15,6 +15,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System;
+using Renlarex.Core.Data;
 using System.Collections.Generic;
 using System.Linq;
 

@@ -1,4 +1,5 @@
 using System;
+using Renlarex.Core.Data;
 using System.Collections.Generic;
 using System.Linq;
 using Renlarex.OfficeLine.Data.Entities;
@@ -17,6 +18,7 @@ using belnetor.Sage100.Wawi.Zusatzkosten.Entities.BelegZuordnung;
 using belnetor.Sage100.Wawi.Zusatzkosten.Extensions;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Pps;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
@@ -378,7 +380,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 					var belegeZusatzkostenOld = FaBelegeZusatzkostenData.GetBelegZusatzkosten(man, 
 						ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: true);
+						istGeloescht: true);
 
 					// Löschen der FA-Zusatzkosten Position für PPS-Rückmeldung löschen
 					if (belegeZusatzkostenOld.Any(p => p.RueckmeldungId == 0))
@@ -394,7 +396,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 						FaBelegeZusatzkostenData.GetBelegZusatzkosten(man, 
 							ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 							beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-							bLoadLastZusatzkosten: false);
+							istGeloescht: false);
 
 					// New records that already carry a feedback ID were fed back before; removing
 					// them keeps a second feedback entry from being created for the same cost.
@@ -416,7 +418,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 					// zum Schluss altes löschen FaBelegeZusatzkosten
 					FaBelegeZusatzkostenData.DeleteBelegZusatzkosten(man, ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: true);                                
+						istGeloescht: true);                                
 				}
 
 				// gelöschte Positionen behandeln
@@ -427,7 +429,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 					var belegeZusatzkostenOld = FaBelegeZusatzkostenData.GetBelegZusatzkosten(man, 
 						ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: true);
+						istGeloescht: true);
 
 					if (belegeZusatzkostenOld.Any(p => p.RueckmeldungId == 0))
 					{
@@ -443,7 +445,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 					// zum Schluss altes löschen FaBelegeZusatzkosten
 					FaBelegeZusatzkostenData.DeleteBelegZusatzkosten(man, ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: true);
+						istGeloescht: true);
 				}
 
 
@@ -605,7 +607,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 					var belegeZusatzkostenOld = FaBelegeZusatzkostenData.GetBelegZusatzkosten(man,
 						ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa,
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: true);
+						istGeloescht: true);
 
 					if (belegeZusatzkostenOld.Any(p => p.RueckmeldungId == 0))
 					{
@@ -620,7 +622,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 
 					FaBelegeZusatzkostenData.DeleteBelegZusatzkosten(man, ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa,
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: true);
+						istGeloescht: true);
 				}
 
 				if (faBelegeAffected.Any())
@@ -748,7 +750,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 					var belegeZusatzkostenOld = FaBelegeZusatzkostenData.GetBelegZusatzkosten(man, 
 						ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 						beleg.Erfassungsart, beleg.GetHandleOrHandleNew(), pos.GetHandleOrHandleNew(),
-						bLoadLastZusatzkosten: false);
+						istGeloescht: false);
 
 					// --- delete all unchanged items
 					BelegZuordnungPpsData.DeleteEmptyBelegZuordnungPps(man, benchmarkId);
@@ -838,7 +840,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 				var belegeZusatzkosten = FaBelegeZusatzkostenData.GetBelegZusatzkosten(man, 
 					ZkEnum.ZusatzkostenZuordnungsarten.BelegZuFa, 
 					pos.Erfassungsart, pos.GetBelegHandleOrHandleNew(), pos.GetHandleOrHandleNew(), 
-					bLoadLastZusatzkosten: false);
+					istGeloescht: false);
 
 				if (!belegeZusatzkosten.Any()) return;
 

@@ -49,6 +49,7 @@ namespace Renlarex.Core.Data
         public void Fill(string name, object value) => _fields[name] = value;
 
         public bool ContainsChild(string name) => _children.ContainsKey(name);
+        public IEnumerable<KeyValuePair<string, object>> ChildEntries => _children;
         public object GetChild(string name) => _children.TryGetValue(name, out var c) ? c : null;
         public T GetChild<T>(string name) where T : class => GetChild(name) as T;
         public void SetChild(object child, string name) => _children[name] = child;

@@ -14,6 +14,28 @@ namespace Renlarex.Core.Tools
             return position <= parts.Length ? parts[position - 1] : string.Empty;
         }
 
+        /// <summary>The value of parameter <paramref name="name"/> in a text "name:=value;name2:=value2"; <paramref name="defaultValue"/> when it is not there.</summary>
+        public static string GetParameter(string expression, string name, string defaultValue = "")
+        {
+            if (string.IsNullOrEmpty(expression)) return defaultValue;
+            foreach (var part in expression.Split(';'))
+            {
+                var i = part.IndexOf(":=", StringComparison.Ordinal);
+                if (i > 0 && part.Substring(0, i).Trim() == name) return part.Substring(i + 2).Trim();
+            }
+            return defaultValue;
+        }
+
+        /// <summary>Sets parameter <paramref name="name"/> in a text "name:=value;…" (replaced where it stands, else appended).</summary>
+        public static string SetParameter(string expression, string name, string value)
+        {
+            var parts = new System.Collections.Generic.List<string>(string.IsNullOrEmpty(expression) ? new string[0] : expression.Split(';'));
+            var i = parts.FindIndex(p => p.IndexOf(":=", StringComparison.Ordinal) > 0 && p.Substring(0, p.IndexOf(":=", StringComparison.Ordinal)).Trim() == name);
+            if (i >= 0) parts[i] = parts[i].Substring(0, parts[i].IndexOf(":=", StringComparison.Ordinal)) + ":=" + value;
+            else parts.Add(name + ":=" + value);
+            return string.Join(";", parts.FindAll(p => p.Length > 0));
+        }
+
         /// <summary>The number of parts of the text split at <paramref name="delimiter"/> (0 for an empty text).</summary>
         public static short Count(string expression, string delimiter = ";")
             => (short)(string.IsNullOrEmpty(expression) ? 0 : expression.Split(new[] { delimiter }, StringSplitOptions.None).Length);

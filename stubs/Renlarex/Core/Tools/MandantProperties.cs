@@ -70,6 +70,10 @@ namespace Renlarex.Core.Tools
 
         public bool GetBoolean(int id) => GetBoolean(id, false);
 
+        public const int IdBenutzernameBuchungenWarenwirtschaft = 59020;
+        /// <summary>The user name under which merchandise postings are booked (default: the session's user).</summary>
+        public string BenutzernameBuchungenWarenwirtschaft => _manager.GetValue(IdBenutzernameBuchungenWarenwirtschaft)?.ToString() ?? "sa";
+
         public short GetInt16(int id) => Get(id, 0);
 
         public int GetInt32(int id)

@@ -39,6 +39,8 @@ namespace Renlarex.Core.Tools
 
         /// <summary>True for null, "" and blanks only.</summary>
         public static bool IsEmpty(this string value) => string.IsNullOrWhiteSpace(value);
+
+        public static bool IsNullOrEmpty(this string value) => string.IsNullOrEmpty(value);
         /// <summary>The text without leading and trailing white space and ASCII NUL characters ("" for null).</summary>
         public static string TrimWhiteSpaceAndAsciiNull(this string value) => (value ?? string.Empty).Trim().Trim('\0').Trim();
 

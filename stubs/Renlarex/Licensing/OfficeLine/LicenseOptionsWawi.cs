@@ -5,6 +5,10 @@ namespace Renlarex.Licensing.OfficeLine
     {
         Pps = 1024,
         LimitiertVariantesEin = 2048,
-        ERPAnbindung = 4096
+        ERPAnbindung = 4096,
+        /// <summary>Framework contracts (OfficeLine Prof/Prem).</summary>
+        Rahmenvertraege = 8192,
+        OlRahmenvertrag = Rahmenvertraege,
+        SB_RV = Rahmenvertraege
     }
 }

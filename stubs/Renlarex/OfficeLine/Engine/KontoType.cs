@@ -11,6 +11,8 @@ namespace Renlarex.OfficeLine.Engine
         Nebenbuch = 4,
         Erloeskonto = Sachkonto,
         /// <summary>The ledger accounts of financial accounting (Sachkonten).</summary>
-        Finanzrechnung = Sachkonto
+        Finanzrechnung = Sachkonto,
+        /// <summary>Accounts of the chart of accounts (Sachkonten).</summary>
+        PlanKonto = Sachkonto
     }
 }

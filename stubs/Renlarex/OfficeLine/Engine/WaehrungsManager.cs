@@ -22,6 +22,9 @@ namespace Renlarex.OfficeLine.Engine
 
         public Waehrung GetWaehrung(string kennzeichen) => new Waehrung { Kennzeichen = string.IsNullOrEmpty(kennzeichen) ? Eigen() : kennzeichen };
         public Waehrung GetEigenwaehrung(int periode) => GetWaehrung(Eigen());
+        public Waehrung GetEigenwaehrung() => GetWaehrung(Eigen());
+        /// <summary>The company's own currency.</summary>
+        public Waehrung WaehrungMandant => GetWaehrung(Eigen());
         /// <summary>An amount in <paramref name="fremdwaehrung"/> in the company's currency (divided by the rate).</summary>
         public decimal ConvertToEigenwaehrung(decimal betrag, Waehrung fremdwaehrung) => fremdwaehrung == null || fremdwaehrung.Kurs == 0 ? betrag : betrag / fremdwaehrung.Kurs;
         /// <summary>An amount in the company's currency in <paramref name="fremdwaehrung"/> (times the rate).</summary>

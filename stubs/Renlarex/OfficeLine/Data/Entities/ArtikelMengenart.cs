@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Data.Entities
     {
         Basismengenart = 0,
         Handelsmengenart = 1,
+        // a quantity entered in the sales (trade) unit
+        Menge = Handelsmengenart,
         Verpackungsmengenart = 2,
         Lagermengenart = 3,
         // names the EDIFACT tools (013) use

@@ -23,10 +23,18 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         public decimal BuchungsBetragEW { get; set; }
         public int Attribut { get; set; }
         public KostenBuchungCollection KostenBuchungenSoll { get; } = new KostenBuchungCollection();
+        public KostenBuchungCollection KostenBuchungenHaben { get; } = new KostenBuchungCollection();
+        public AkzPositionCollection AkzPositionenSoll { get; } = new AkzPositionCollection();
+        public AkzPositionCollection AkzPositionenHaben { get; } = new AkzPositionCollection();
+        public string BuchungsMemo { get; set; } = string.Empty;
+        public int AdressHandle { get; set; }
+        public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
+        /// <summary>Objects add-ons keep with the booking while it is worked on.</summary>
+        public Dictionary<string, object> GarritixProperties { get; } = new Dictionary<string, object>();
         public OPPositionCollection OPPositionen { get; } = new OPPositionCollection();
     }
 
-    public class KostenBuchung
+    public class Kostenbuchung
     {
         public decimal Betrag { get; set; }
         public decimal BetragEW { get; set; }
@@ -34,9 +42,22 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         public string KostentraegerNummer { get; set; }
     }
 
-    public class KostenBuchungCollection : List<KostenBuchung>
+    public class KostenBuchungCollection : List<Kostenbuchung>
     {
-        public KostenBuchung Add() { var k = new KostenBuchung(); Add(k); return k; }
+        public Kostenbuchung Add() { var k = new Kostenbuchung(); Add(k); return k; }
+    }
+
+    /// <summary>An assignment of a booking amount to a key (Akz).</summary>
+    public class AkzPosition
+    {
+        public string Akz { get; set; }
+        public decimal Betrag { get; set; }
+        public string Wkz { get; set; }
+    }
+
+    public class AkzPositionCollection : List<AkzPosition>
+    {
+        public AkzPosition Add() { var a = new AkzPosition(); Add(a); return a; }
     }
 
     public class OPPosition

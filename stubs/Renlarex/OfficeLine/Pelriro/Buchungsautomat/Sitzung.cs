@@ -31,6 +31,15 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
             return h;
         }
 
+        /// <summary>Opens a new session of the period and name (<paramref name="offen"/>: left open for further bookings).</summary>
+        public int GetNewHandle(int periode, string bezeichnung, DateTime datum, int journal, int typ, string benutzer, bool offen)
+        {
+            var h = _man.MainDevice.GetTan("Buchungssitzung", _man.Id);
+            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungssitzungen (Mandant, Handle, Periode, Bezeichnung, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @p, @b, @d, @j, @u, @o)",
+                ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer), ("o", offen ? -1 : 0));
+            return h;
+        }
+
         public void Dispose() { }
     }
 }

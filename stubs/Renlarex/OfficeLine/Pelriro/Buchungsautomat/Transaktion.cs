@@ -19,6 +19,71 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
 
         public void AddNew() => Buchung = new Buchung();
 
+        public enum BuchungsStatus : short
+        {
+            Erfasst = 0,
+            Freigegeben = 1
+        }
+
+        /// <summary>Reads the saved booking <paramref name="tan"/> with its cost bookings; false when there is none.</summary>
+        public bool Load(int tan)
+        {
+            using (var cmd = Command(_man, "SELECT SitzungsHandle, Journal, Periode, BelegDatum, BuchungsDatum, BelegNummer, BuchungsText, KontoSoll, KontoHaben, Betrag, BetragEW, Attribut FROM ELBELORBuchungsjournal WHERE Mandant = @m AND Tan = @t", new (string, object)[] { ("m", _man.Id), ("t", tan) }))
+            using (var r = cmd.ExecuteReader())
+            {
+                if (!r.Read())
+                {
+                    _man.ApplicationStateInfo.AppendError(1201, "Buchung " + tan + " nicht gespeichert.");
+                    return false;
+                }
+                Buchung = new Buchung
+                {
+                    SitzungsHandle = r.IsDBNull(0) ? 0 : Convert.ToInt32(r.GetValue(0)),
+                    Journal = r.IsDBNull(1) ? (short)0 : Convert.ToInt16(r.GetValue(1)),
+                    Periode = r.IsDBNull(2) ? 0 : Convert.ToInt32(r.GetValue(2)),
+                    BelegDatum = r.IsDBNull(3) ? default(DateTime) : Convert.ToDateTime(r.GetValue(3)),
+                    BuchungsDatum = r.IsDBNull(4) ? default(DateTime) : Convert.ToDateTime(r.GetValue(4)),
+                    BelegNummer = r.IsDBNull(5) ? null : r.GetValue(5).ToString(),
+                    BuchungsText = r.IsDBNull(6) ? null : r.GetValue(6).ToString(),
+                    KontoSoll = r.IsDBNull(7) ? null : new Konto { Kontonummer = r.GetValue(7).ToString() },
+                    KontoHaben = r.IsDBNull(8) ? null : new Konto { Kontonummer = r.GetValue(8).ToString() },
+                    BuchungsBetrag = r.IsDBNull(9) ? 0m : Convert.ToDecimal(r.GetValue(9)),
+                    BuchungsBetragEW = r.IsDBNull(10) ? 0m : Convert.ToDecimal(r.GetValue(10)),
+                    Attribut = r.IsDBNull(11) ? 0 : Convert.ToInt32(r.GetValue(11))
+                };
+            }
+            using (var cmd = Command(_man, "SELECT Kostenstelle, Kostentraeger, Betrag, BetragEW FROM ELBELORKostenbuchungen WHERE Mandant = @m AND Tan = @t", new (string, object)[] { ("m", _man.Id), ("t", tan) }))
+            using (var r = cmd.ExecuteReader())
+                while (r.Read())
+                {
+                    var k = Buchung.KostenBuchungenSoll.Add();
+                    k.KostenstellenNummer = r.IsDBNull(0) ? null : r.GetValue(0).ToString();
+                    k.KostentraegerNummer = r.IsDBNull(1) ? null : r.GetValue(1).ToString();
+                    k.Betrag = r.IsDBNull(2) ? 0m : Convert.ToDecimal(r.GetValue(2));
+                    k.BetragEW = r.IsDBNull(3) ? 0m : Convert.ToDecimal(r.GetValue(3));
+                }
+            return true;
+        }
+
+        /// <summary>Writes the reversal of booking <paramref name="tan"/> (debit and credit swapped) in the given period, journal and
+        /// dates under a new Tan and returns it; 0 when the booking is not saved.</summary>
+        public int Reverse(int tan, int sitzungsHandle, int periode, short journal, DateTime belegDatum, DateTime buchungsDatum, string belegNummer)
+        {
+            var t = new Transaktion(_man);
+            if (!t.Load(tan)) return 0;
+            var b = t.Buchung;
+            var soll = b.KontoSoll;
+            b.KontoSoll = b.KontoHaben;
+            b.KontoHaben = soll;
+            b.SitzungsHandle = sitzungsHandle;
+            b.Periode = periode;
+            b.Journal = journal;
+            b.BelegDatum = belegDatum;
+            b.BuchungsDatum = buchungsDatum;
+            b.BelegNummer = belegNummer;
+            return Write(_man, b);
+        }
+
         public int Update(bool mitPruefung)
         {
             var b = Buchung;

@@ -63,10 +63,10 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungserfassung
         public int Attribut { get; set; }
     }
 
-    public class BuchungssatzKostenBuchungen : List<Renlarex.OfficeLine.Pelriro.Buchungsautomat.KostenBuchung>
+    public class BuchungssatzKostenBuchungen : List<Renlarex.OfficeLine.Pelriro.Buchungsautomat.Kostenbuchung>
     {
         public void Add(string kostenstelle, string kostentraeger, decimal betrag, bool istProzent)
-            => Add(new Renlarex.OfficeLine.Pelriro.Buchungsautomat.KostenBuchung { KostenstellenNummer = kostenstelle, KostentraegerNummer = kostentraeger, Betrag = betrag, BetragEW = betrag });
+            => Add(new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Kostenbuchung { KostenstellenNummer = kostenstelle, KostentraegerNummer = kostentraeger, Betrag = betrag, BetragEW = betrag });
     }
 
     public class BuchungssatzOPPositionen : List<Renlarex.OfficeLine.Pelriro.Buchungsautomat.OPPosition>

@@ -174,7 +174,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegStaffelrabattCollection Staffelrabatte { get; set; } = new BelegStaffelrabattCollection();
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
+        /// <summary>The document's handle (also before its first save).</summary>
+        public int HandleNew => Handle;
+        /// <summary>Nothing to free: the stand-in document holds no open resources.</summary>
+        public void Dispose() { }
         /// <summary>Saved positions removed from the document (deleted on save).</summary>
         public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();

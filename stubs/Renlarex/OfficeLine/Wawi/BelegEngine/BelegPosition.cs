@@ -37,6 +37,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Beleg Parent { get; internal set; }
         public int Handle { get; set; }
         public int HandleNew => Handle;
+        /// <summary>The document's handle (also before its first save).</summary>
+        public int BelegHandleNew => Parent?.Handle ?? 0;
+        /// <summary>The position's key in the collection, the same before and after the save gives it a handle.</summary>
+        public string CollectionKeyWithoutNewHandle => CollectionKey;
+        public string AuspraegungText { get; set; }
+        public string Matchcode { get; set; }
         public int HandleReferenz { get; set; }
         public string Positionsnummer { get; set; }
         public Positionstyp Positionstyp { get; set; } = Positionstyp.Artikel;
@@ -148,7 +154,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             RahmenvertragPositionsHandle = rahmenvertragHandle;
             return true;
         }
-        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;

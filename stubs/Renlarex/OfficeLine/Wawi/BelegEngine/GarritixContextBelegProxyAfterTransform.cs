@@ -17,6 +17,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         }
 
         public Beleg Beleg { get; }
+        /// <summary>The document the target was made from (the source document).</summary>
+        public Beleg UrsprungBeleg => Quellbeleg;
         public int QuellbelegHandle { get; }
         public int UrsprungBelegHandle => QuellbelegHandle;
         public Beleg Quellbeleg { get; }

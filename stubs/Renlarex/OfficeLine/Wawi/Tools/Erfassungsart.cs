@@ -27,5 +27,17 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Wareneingangsbeleg = Einkauf,
         Lieferschein = Verkauf,
         InternerLieferschein = Verkauf,
+        // additional costs (108): names of the purchase/sales capture and invoicing, none
+        SA_Einkauf = Einkauf,
+        EKErfassung = Einkauf,
+        EK_Beleg = Einkauf,
+        BelegErfassungEK = Einkauf,
+        BelegErfassungVK = Verkauf,
+        EKFaktura = Einkauf,
+        VKFaktura = Verkauf,
+        Unbekannt = Keine,
+        // stock movements of other parties' goods (consumption / receipt)
+        Fremdverbrauch = 4300,
+        Fremdwareneingang = 4400,
     }
 }

@@ -17,6 +17,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         LagerpositionBiotechnologie = 8,
         // names of the document control (048)
         Normal = Artikel,
+        Standard = Artikel,
+        Standardposition = Artikel,
         Freitext = 9,
         Lohn = 10,
         // further kinds the conditions code (066) names
