@@ -88,6 +88,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         internal string PositionTable => Table + "Positionen";
 
         public int Handle { get; set; }
+        public int HandleNew => Handle;
+        public int VorgangsHandleNew => VorgangsHandle;
         public int Belegnummer { get; set; }
         public string Kennzeichen => Belegart?.Kennzeichen;
         /// <summary>Saved: the document was loaded from or written to the database.</summary>
@@ -175,8 +177,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
-        /// <summary>The document's handle (also before its first save).</summary>
-        public int HandleNew => Handle;
         /// <summary>Nothing to free: the stand-in document holds no open resources.</summary>
         public void Dispose() { }
         /// <summary>Saved positions removed from the document (deleted on save).</summary>

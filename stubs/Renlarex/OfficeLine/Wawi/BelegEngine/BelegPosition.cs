@@ -52,6 +52,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Langtext { get; set; }
         public string LangtextHtml { get; set; }
         public string LangtextRtf { get; set; }
+        public bool LangtextIstRichtext { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
