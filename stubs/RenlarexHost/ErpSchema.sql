@@ -2756,3 +2756,10 @@ ALTER TABLE ELBELORVKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
+-- 050/161 (batch costs): the batch's key "article::variant::batch" the batch-cost statements join on
+ALTER TABLE ELBELORChargen ADD abaArtikelCharge varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO

@@ -50,6 +50,13 @@ namespace SqlServerStandIn
         private static readonly Regex LeftRightCall = new Regex(@"\b(LEFT|RIGHT)\s*\(", Opt);
         private static readonly Regex FormatCall = new Regex(@"\bFORMAT\s*\(", Opt);
         private static readonly Regex DateDiffCall = new Regex(@"\bDATEDIFF\s*\(", Opt);
+        // a column or an aggregate of a column divided by another: SQL Server divides decimal columns exactly, SQLite keeps
+        // integer-valued decimals integers (MIN(Menge) / MIN(MengeBasis) = 30 / 48 = 0)
+        private static readonly Regex RightColumnOperand = new Regex(@"^\s*(?:(?:MIN|MAX|SUM|AVG)\s*\(|[A-Za-z_]\w*\.\[?\w+\]?)", Opt);
+        private static readonly Regex LeftAggregate = new Regex(@"\b(?:MIN|MAX|SUM|AVG)\s*$", Opt);
+        private static readonly Regex LeftColumn = new Regex(@"\b[A-Za-z_]\w*\.\[?\w+\]?\s*$", Opt);
+        private static readonly Regex SelectWord = new Regex(@"\bSELECT\b", Opt);
+        private static readonly Regex SelectItemAlias = new Regex(@"^(\s*(?:DISTINCT\s+)?)(\[?[A-Za-z_]\w*\]?)\s*=(?![=<>])\s*(.+?)\s*$", Opt | RegexOptions.Singleline);
         private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
 
         /// <summary>Translates one T-SQL batch (one or more statements) into SQLite SQL.</summary>
@@ -84,6 +91,8 @@ namespace SqlServerStandIn
             code = RewriteConvert(code);
             code = RewriteCast(code);
             code = MoveTop(code);
+            code = RewriteSelectAliases(code);
+            code = RewriteDecimalDivision(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
             if (CreateTable.IsMatch(code))
@@ -203,7 +212,8 @@ namespace SqlServerStandIn
             setPart = QualifiedTarget.Replace(setPart, "$1$2$3");
             // a joined table without alias ("JOIN u ON …") is named by its table name
             var others = Regex.Matches(fromPart.Substring(first.Length), @"JOIN\s+(\[?\w+\]?)(?:\s+(?:AS\s+)?(?!ON\b)(\[?\w+\]?))?", RegexOptions.IgnoreCase)
-                              .Cast<Match>().Select(x => Unbracket(x.Groups[2].Success ? x.Groups[2].Value : x.Groups[1].Value));
+                              .Cast<Match>().Select(x => Unbracket(x.Groups[2].Success ? x.Groups[2].Value : x.Groups[1].Value))
+                              .Concat(DerivedAliases(fromPart.Substring(first.Length))).ToList();
             bool setUsesJoined = others.Any(o => Regex.IsMatch(setPart, @"\b" + Regex.Escape(o) + @"\.", RegexOptions.IgnoreCase));
             string result;
             if (!setUsesJoined)
@@ -223,6 +233,88 @@ namespace SqlServerStandIn
                          + (next.Success ? " " + rest.Substring(next.Index) : "") + " WHERE (" + cond.Trim() + ")" + (wherePart == null ? "" : " AND (" + wherePart + ")");
             }
             return code.Substring(0, head.Index) + result + code.Substring(end);
+        }
+
+        /// <summary>
+        /// A division of two column values (a qualified column or an aggregate MIN/MAX/SUM/AVG on either side) is done exactly:
+        /// "a / b" becomes "a * 1.0 / b". A number literal on either side keeps SQL Server's integer division (Periode / 1000).
+        /// </summary>
+        private static string RewriteDecimalDivision(string code)
+        {
+            var sb = new StringBuilder(code.Length + 16);
+            for (int i = 0; i < code.Length; i++)
+            {
+                if (code[i] == '/' && RightColumnOperand.IsMatch(code.Substring(i + 1, Math.Min(80, code.Length - i - 1))))
+                {
+                    int j = i - 1;
+                    while (j >= 0 && char.IsWhiteSpace(code[j])) j--;
+                    bool left = false;
+                    if (j >= 0 && code[j] == ')')
+                    {
+                        int depth = 0, k = j;
+                        for (; k >= 0; k--)
+                        {
+                            if (code[k] == ')') depth++;
+                            else if (code[k] == '(' && --depth == 0) break;
+                        }
+                        left = k > 0 && LeftAggregate.IsMatch(code.Substring(Math.Max(0, k - 12), k - Math.Max(0, k - 12)));
+                    }
+                    else if (j >= 0) left = LeftColumn.IsMatch(code.Substring(Math.Max(0, j - 80), j + 1 - Math.Max(0, j - 80)));
+                    if (left) sb.Append(" * 1.0 ");
+                }
+                sb.Append(code[i]);
+            }
+            return sb.ToString();
+        }
+
+        /// <summary>T-SQL's select-list alias "name = expr" becomes "expr AS name" (SQLite would read it as a comparison).</summary>
+        private static string RewriteSelectAliases(string code)
+        {
+            int from = 0;
+            while (true)
+            {
+                var m = SelectWord.Match(code, from);
+                if (!m.Success) return code;
+                int start = m.Index + m.Length, depth = 0, end = code.Length;
+                var items = new List<string>();
+                int itemStart = start;
+                for (int i = start; i < code.Length; i++)
+                {
+                    char c = code[i];
+                    if (c == '(') depth++;
+                    else if (c == ')') { if (depth == 0) { end = i; break; } depth--; }
+                    else if (c == ';' && depth == 0) { end = i; break; }
+                    else if (depth == 0 && (i == 0 || !IsIdentChar(code[i - 1])) && IsWord(code, i, "FROM")) { end = i; break; }
+                    else if (c == ',' && depth == 0) { items.Add(code.Substring(itemStart, i - itemStart)); itemStart = i + 1; }
+                }
+                items.Add(code.Substring(itemStart, end - itemStart));
+                bool changed = false;
+                for (int k = 0; k < items.Count; k++)
+                {
+                    var a = SelectItemAlias.Match(items[k]);
+                    if (!a.Success) continue;
+                    items[k] = a.Groups[1].Value + a.Groups[3].Value + " AS " + a.Groups[2].Value + " ";
+                    changed = true;
+                }
+                if (changed) code = code.Substring(0, start) + string.Join(",", items) + code.Substring(end);
+                from = start;
+            }
+        }
+
+        /// <summary>The aliases of derived tables joined at the top level: "JOIN ( SELECT … ) [AS] alias".</summary>
+        private static IEnumerable<string> DerivedAliases(string rest)
+        {
+            foreach (Match j in Regex.Matches(rest, @"JOIN\s*\(", RegexOptions.IgnoreCase))
+            {
+                int depth = 0, i = j.Index + j.Length - 1;
+                for (; i < rest.Length; i++)
+                {
+                    if (rest[i] == '(') depth++;
+                    else if (rest[i] == ')' && --depth == 0) break;
+                }
+                var a = Regex.Match(rest.Substring(Math.Min(i + 1, rest.Length)), @"^\s*(?:AS\s+)?(\[?\w+\]?)", RegexOptions.IgnoreCase);
+                if (a.Success) yield return Unbracket(a.Groups[1].Value);
+            }
         }
 
         private static int TopLevelWord(string code, int start, string word)

@@ -22,3 +22,12 @@ GO
 -- the delivery note type sets the batch price on save (mode 1, basis: the position's own batches)
 UPDATE ELBELORVKBelegarten SET USER_ChargenpreisModus = 1, USER_ChargenpreisBasisBelegart = 'AKT' WHERE Kennzeichen = 'VVL'
 GO
+-- the batches' key (article::variant::batch) the batch-cost recalculation joins on
+UPDATE ELBELORChargen SET abaArtikelCharge = Artikel + '::' + CAST(AuspraegungId AS varchar(10)) + '::' + Charge WHERE Mandant = 1
+GO
+-- the internal total of the goods-receipt position (48 × 0.25) in the company's currency
+UPDATE ELBELOREKBelegePositionen SET GesamtpreisInternEW = 12 WHERE Mandant = 1 AND BelPosID = 401
+GO
+-- the goods-receipt type counts as delivered (quantity and costs of its positions enter the batch price)
+UPDATE ELBELOREKBelegarten SET GGGeliefert = 1, GGGeliefertWirkung = 1, GGBerechnet = 0, GGBerechnetWirkung = 0 WHERE Kennzeichen = 'EEW'
+GO
