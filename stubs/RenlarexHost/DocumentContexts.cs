@@ -154,6 +154,19 @@ namespace RenlarexHost
                 case L.PelriroUebergabeVk:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
+                // the additional costs' document events (184): before save, archive save, after save/delete
+                case L.BelegBeforeSave:
+                case L.BelegVorsystemBeforeSave:
+                    return new GarritixContextBelegBeforeSave(man, id, beleg);
+                case L.BelegSaveArchiv:
+                case L.BelegVorsystemSaveArchiv:
+                    return new GarritixContextBelegSaveArchiv(man, id, beleg);
+                case L.BelegAfterSave:
+                case L.BelegVorsystemAfterSave:
+                    return new GarritixContextBelegProxyAfterSave(man, id, beleg);
+                case L.BelegAfterDelete:
+                case L.BelegVorsystemAfterDelete:
+                    return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -1,0 +1,154 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Sage100.Integration;
+using belnetor.Sage100.Wawi.Chargenkosten.Configuration;
+using belnetor.Sage100.Wawi.Chargenkosten.Data;
+using belnetor.Sage100.Wawi.Chargenkosten.Helper;
+using belnetor.Sage100.Wawi.Chargenkosten.Logic;
+using Dapper;
+using RenlarexHost;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Chargenkosten.Tests
+{
+    /// <summary>
+    /// The batch-cost jobs (CHK-01 … CHK-09) on the company of data/: goods receipt EK 2 (position 401: 30 of CH-1 and
+    /// 18 of CH-2, freight 24.00 and customs 6.00 split onto it), delivery note VK 2 (position 201: 36 of CH-1), one
+    /// manual batch-cost record of CH-1 (12.50).
+    /// </summary>
+    public class ChargenkostenJobTests
+    {
+        private static readonly Lazy<string> Template = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "chk-template-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
+            var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
+            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql" }.Select(f => Path.Combine(data, f)));
+            return file;
+        });
+
+        private static string NewDatabase()
+        {
+            var file = Path.Combine(Path.GetTempPath(), "chk-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(Template.Value, file);
+            return file;
+        }
+
+        /// <summary>The host runner with the GARRITIX and RealTimeData plug-ins of the batch costs (each run registers its handlers anew).</summary>
+        private static int Run(string db, params string[] args)
+        {
+            GarritixDefinitionManager.Clear();
+            var plugins = new[] { typeof(belnetor.Sage100.Wawi.Chargenkosten.GARRITIX.GarritixHandler), typeof(belnetor.Sage100.Wawi.Chargenkosten.RealTimeData.Macros.CalculateChargenkosten) }
+                .SelectMany(t => new[] { "--plugin", t.Assembly.Location });
+            return Program.Main(new[] { "--db", db }.Concat(plugins).Concat(args).ToArray());
+        }
+
+        private static decimal Charge(Mandant man, string charge, string column) =>
+            man.MainDevice.RealConnection.QueryFirst<decimal>("SELECT " + column + " FROM ELBELORChargen WHERE Mandant = 1 AND Artikel = 'A-100' AND Charge = @charge", new { charge });
+
+        // CHK-01: saving the delivery-note position sets the batch price of its batch CH-1 (mode 1, the position's own
+        // batches) with the manual batch costs, and records the old prices in dalnoViaKostenTracking.
+        [Fact]
+        public void BelegPosSave_SetsBatchPrice()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "garritix", "BelegPos_Save", "BelID=2", "Erfassungsart=VK", "Position=1"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(0.5m, Charge(man, "CH-1", "USER_PreisEK"));
+                Assert.Equal(12.5m, Charge(man, "CH-1", "USER_KostenManuellGesamt"));
+                Assert.Equal(3.2m, man.MainDevice.RealConnection.QueryFirst<decimal>("SELECT USER_PreisVK FROM dalnoViaKostenTracking WHERE Charge = 'CH-1'"));
+                Assert.Equal(5m, Charge(man, "CH-2", "USER_PreisEK"));
+            }
+        }
+
+        // CHK-02: after the sales prices are calculated, the position's mean purchase price comes from its batch's sales
+        // cost price (3.20 per unit, per listing unit of 12) and the gross margin is the internal total minus it.
+        [Fact]
+        public void AfterCalcPreiseVk_SetsGrossMargin()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                GarritixDefinitionManager.Clear();
+                GarritixDefinitionManager.Register(new belnetor.Sage100.Wawi.Chargenkosten.GARRITIX.GarritixHandler());
+                var beleg = new Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(2));
+                var pos = beleg.Positionen.First();
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBelegPosition(man, GarritixDefinitionManager.GarritixListId.BelegPosAEP_AfterCalcPreiseVk, pos)));
+                Assert.Equal(38.4m, pos.VKMittlererEKPreis);
+                Assert.Equal(18m - 38.4m * 36m, pos.VKRoherloes);
+            }
+        }
+
+        // CHK-05: the purchase recalculation sets each batch's cost price to its purchase price plus the additional costs
+        // per delivered unit: (24.00 + 6.00) / 48 = 0.625.
+        [Fact]
+        public void CalculateChargenkosten_Einkauf_AddsAdditionalCostsPerUnit()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "macro", "CalculateChargenkosten", "EinkaufKalkulation=true", "EinkaufBelegjahrVon=2026", "EinkaufBelegjahrBis=2026"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(0.625m, Charge(man, "CH-1", "USER_Zusatzkosten"));
+                Assert.Equal(3.625m, Charge(man, "CH-1", "USER_EK"));
+                Assert.Equal(5.625m, Charge(man, "CH-2", "USER_EK"));
+            }
+        }
+
+        // CHK-05 rules: a batch with manual costs is left, and documents outside the year range count for nothing.
+        [Fact]
+        public void RecalculateChargenpreisEinkauf_SkipsManualBatchesAndOtherYears()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                man.MainDevice.RealConnection.Execute("UPDATE ELBELORChargen SET USER_IstKostenManuell = -1 WHERE Charge = 'CH-2'");
+                new BelegKostenManager(man, new KostenConfig(man)).RecalculateChargenpreisEinkauf(new RecalcOptions { RecalcChargenkostenEinkauf = true, BelegjahrVon = 2026, BelegjahrBis = 2026 });
+                Assert.Equal(3.625m, Charge(man, "CH-1", "USER_EK"));
+                Assert.Equal(5m, Charge(man, "CH-2", "USER_EK"));
+            }
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                new BelegKostenManager(man, new KostenConfig(man)).RecalculateChargenpreisEinkauf(new RecalcOptions { RecalcChargenkostenEinkauf = true, BelegjahrVon = 2025, BelegjahrBis = 2025 });
+                Assert.Equal(3m, Charge(man, "CH-1", "USER_EK"));
+            }
+        }
+
+        // CHK-08: the stored batch-cost records of a batch, and the additional costs of the purchase documents shared onto
+        // the batch by its part of the position quantity (30 of 48).
+        [Fact]
+        public void BatchCostRecordsAndAdditionalCostsPerBatch()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var records = ChargenKostenDataItemData.GetList(man, "A-100", 0, "CH-1");
+                Assert.Equal(12.5m, records.Single().Betrag);
+                var costs = ChargenkostenData.GetBelegeChargenkosten(man, "A-100", 0, "CH-1", Erfassungsart.Einkauf);
+                Assert.All(costs, c => Assert.Equal(0.625m, c.FaktorChargenmenge));
+                Assert.Equal(15m, costs.Single(c => c.Kostenart == "FRACHT").KostenBetragEwCharge);
+                Assert.Equal(3.75m, costs.Single(c => c.Kostenart == "ZOLL").KostenBetragEwCharge);
+                Assert.Empty(ChargenkostenData.GetBelegeChargenkosten(man, "A-100", 0, "CH-9", Erfassungsart.Einkauf));
+            }
+        }
+
+        // CHK-09: the licence of the batch costs (app 68, revision 4) that the licence edit opens is refused by the
+        // licence library (read silently: the edit itself shows the refusal in a message box).
+        [Fact]
+        public void License_IsRefused()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var errors = new ApplicationStateInfo();
+                Security.GetLicense(man, (short)68, "Chargenkosten", (short)4, false, false, true, errors);
+                Assert.NotEqual(0, errors.NumberOfErrors);
+            }
+        }
+    }
+}

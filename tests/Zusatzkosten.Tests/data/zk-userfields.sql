@@ -1,0 +1,14 @@
+-- Company data for the additional-cost jobs (108/136/184; ZK-01 … ZK-10): the user fields of the document types that
+-- switch additional costs on (mode, accruals, effect), as the ERP defines them (USysClassFields + column).
+ALTER TABLE ELBELOREKBelegarten ADD USER_ZusatzkostenModus smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_ZusatzkostenRueckstellungenModus smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_ZusatzkostenWirkung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_ZusatzkostenModus smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_ZusatzkostenRueckstellungenModus smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_ZusatzkostenWirkung smallint NULL
+GO
