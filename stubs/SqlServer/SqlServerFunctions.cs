@@ -21,6 +21,15 @@ namespace SqlServerStandIn
             c.CreateFunction("LEN", (object a) => IsNull(a) ? null : (object)Convert.ToString(a, CultureInfo.InvariantCulture).TrimEnd(' ').Length, true);
             // CHARINDEX(find, text[, start]): 1-based position of find in text (case-insensitive as the default collation), 0 when absent
             c.CreateFunction("CHARINDEX", (object f, object a) => IsNull(f) || IsNull(a) ? null : (object)(long)(Convert.ToString(a, CultureInfo.InvariantCulture).IndexOf(Convert.ToString(f, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase) + 1), true);
+            // STUFF(text, start, length, insert): the text with length characters from start (1-based) replaced
+            c.CreateFunction("STUFF", (object a, long start, long length, object ins) =>
+            {
+                if (IsNull(a)) return null;
+                var t = Convert.ToString(a, CultureInfo.InvariantCulture);
+                if (start < 1 || start > t.Length || length < 0) return null;
+                var from = (int)start - 1;
+                return (object)(t.Substring(0, from) + Convert.ToString(ins, CultureInfo.InvariantCulture) + t.Substring(Math.Min(t.Length, from + (int)length)));
+            }, true);
             c.CreateFunction("REVERSE", (object a) => IsNull(a) ? null : (object)new string(Convert.ToString(a, CultureInfo.InvariantCulture).Reverse().ToArray()), true);
             c.CreateFunction("DATEADD", (string part, long n, object date) => IsNull(date) ? null : Format(DateAdd(part, n, ToDate(date))), true);
             c.CreateFunction("DATEDIFF", (string part, object a, object b) => IsNull(a) || IsNull(b) ? null : (object)DateDiff(part, ToDate(a), ToDate(b)), true);

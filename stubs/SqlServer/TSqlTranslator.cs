@@ -55,6 +55,7 @@ namespace SqlServerStandIn
         private static readonly Regex RightColumnOperand = new Regex(@"^\s*(?:(?:MIN|MAX|SUM|AVG)\s*\(|[A-Za-z_]\w*\.\[?\w+\]?)", Opt);
         private static readonly Regex LeftAggregate = new Regex(@"\b(?:MIN|MAX|SUM|AVG)\s*$", Opt);
         private static readonly Regex LeftColumn = new Regex(@"\b[A-Za-z_]\w*\.\[?\w+\]?\s*$", Opt);
+        private static readonly Regex ForXmlPath = new Regex(@"\bFOR\s+XML\s+PATH\s*\(\s*" + Mark + @"\d+" + Mark + @"\s*\)", Opt);
         private static readonly Regex SelectWord = new Regex(@"\bSELECT\b", Opt);
         private static readonly Regex SelectItemAlias = new Regex(@"^(\s*(?:DISTINCT\s+)?)(\[?[A-Za-z_]\w*\]?)\s*=(?![=<>])\s*(.+?)\s*$", Opt | RegexOptions.Singleline);
         private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
@@ -92,6 +93,7 @@ namespace SqlServerStandIn
             code = RewriteCast(code);
             code = MoveTop(code);
             code = RewriteSelectAliases(code);
+            code = RewriteForXmlPath(code);
             code = RewriteDecimalDivision(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
@@ -265,6 +267,31 @@ namespace SqlServerStandIn
                 sb.Append(code[i]);
             }
             return sb.ToString();
+        }
+
+        /// <summary>
+        /// The list idiom "(SELECT sep + expr FROM … FOR XML PATH(''))": the subquery's rows concatenated
+        /// become "(SELECT group_concat(sep + expr, '') FROM …)".
+        /// </summary>
+        private static string RewriteForXmlPath(string code)
+        {
+            while (true)
+            {
+                var m = ForXmlPath.Match(code);
+                if (!m.Success) return code;
+                int depth = 0, open = -1;
+                for (int i = m.Index - 1; i >= 0; i--)
+                {
+                    if (code[i] == ')') depth++;
+                    else if (code[i] == '(') { if (depth == 0) { open = i; break; } depth--; }
+                }
+                var sel = open < 0 ? Match.Empty : Regex.Match(code.Substring(open + 1), @"^\s*SELECT\b", Opt);
+                int from = sel.Success ? TopLevelWord(code.Substring(0, m.Index), open + 1 + sel.Length, "FROM") : -1;
+                if (from < 0) return code.Remove(m.Index, m.Length);
+                int listStart = open + 1 + sel.Length;
+                code = code.Substring(0, listStart) + " group_concat(" + code.Substring(listStart, from - listStart).Trim() + ", '') "
+                       + code.Substring(from, m.Index - from) + code.Substring(m.Index + m.Length);
+            }
         }
 
         /// <summary>T-SQL's select-list alias "name = expr" becomes "expr AS name" (SQLite would read it as a comparison).</summary>

@@ -3,3 +3,21 @@
 -- the goods-receipt type carries additional costs (field visible, no dialog before save; positive effect, no accruals).
 UPDATE ELBELOREKBelegarten SET USER_ZusatzkostenModus = 1, USER_ZusatzkostenRueckstellungenModus = 0, USER_ZusatzkostenWirkung = 1 WHERE Kennzeichen = 'EEW'
 GO
+-- one area for every document type, delivery term and shipping method, with the cost types freight and customs
+-- (shared by value onto the positions, no price finding, no assignment: calculated costs)
+INSERT INTO abaZusatzkostenBereiche (ID, Mandant, Bereich, Bezeichnung, Aktiv) VALUES (1, 1, 'ALLE', 'Alle Belege', -1)
+GO
+INSERT INTO abaZusatzkostenBereicheBelegarten (ID, Mandant, Belegkennzeichen, ZusatzkostenBereichID) VALUES (1, 1, '*', 1)
+GO
+INSERT INTO abaZusatzkostenBereicheLieferbedingungen (ID, Mandant, Lieferbedingung, ZusatzkostenBereichID) VALUES (1, 1, '*', 1)
+GO
+INSERT INTO abaZusatzkostenBereicheVersandarten (ID, Mandant, Versandart, ZusatzkostenBereichID) VALUES (1, 1, '*', 1)
+GO
+INSERT INTO abaZusatzkostenArten (Mandant, Kostenart, Bezeichnung, Umlageverfahren, Preisfindung, Zuordnungsart, Prioritaet, MindestgewichtVE, Sachkonto, Gegenkonto, MitRueckstellung, ZusatzkostenBereichID, Aktiv)
+VALUES (1, 'FRACHT', 'Fracht', 1, 0, 0, 1, 0, '3800', '1600', 0, 1, -1), (1, 'ZOLL', 'Zoll', 1, 0, 0, 2, 0, '3850', '1600', 0, 1, -1)
+GO
+-- the goods receipt's costs as 108 keeps them: totals, split by value, the cost types' accounts
+UPDATE abaEKBelegeZusatzkosten SET GesamtBetragEW = BetragEW, Betrag = BetragEW, Umlageverfahren = 1, Preisfindung = 0, Zuordnungsart = 0, Sachkonto = '3800', Gegenkonto = '1600', AenderungsNr = 0 WHERE Mandant = 1 AND BelID = 2
+GO
+UPDATE abaEKBelegeZusatzkostenSplit SET SplitID = ID, AenderungsNr = 0 WHERE Mandant = 1 AND BelID = 2
+GO

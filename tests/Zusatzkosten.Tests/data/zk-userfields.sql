@@ -12,3 +12,12 @@ ALTER TABLE ELBELORVKBelegarten ADD USER_ZusatzkostenRueckstellungenModus smalli
 GO
 ALTER TABLE ELBELORVKBelegarten ADD USER_ZusatzkostenWirkung smallint NULL
 GO
+-- the position fields of the additional costs: total of the costs split onto the position, internal total for accounting
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZusatzKostenGesamtEW decimal(19,6) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_GesamtpreisInternEwFibu decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_ZusatzKostenGesamtEW decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_GesamtpreisInternEwFibu decimal(19,6) NULL
+GO

@@ -1,0 +1,92 @@
+-- Additional costs (108/136): the capture sessions that assign the costs of a purchase position to batches or production orders
+CREATE TABLE abaTmpZusatzkostenBelegZrdngChargenSitzungen (
+    Mandant smallint NULL,
+    Sitzung int NULL,
+    Bezeichnung varchar(255) NULL,
+    Benutzer varchar(255) NULL,
+    Datum datetime NULL,
+    DatumGeaendert datetime NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    BelegUid varchar(255) NULL,
+    BelegPosUid varchar(255) NULL,
+    Positionstext varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    VariantenText varchar(255) NULL,
+    Kostenart varchar(255) NULL,
+    KostenartBezeichnung varchar(255) NULL,
+    GesamtpreisEW decimal(21,8) NULL,
+    EwWkz varchar(255) NULL,
+    EwNks smallint NULL
+)
+GO
+CREATE TABLE abaTmpZusatzkostenBelegZrdngChargen (
+    ID int NULL,
+    ErfassungsID int NULL,
+    Mandant smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Charge varchar(255) NULL,
+    Verfallsdatum datetime NULL,
+    Langtext varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    VariantenText varchar(255) NULL,
+    Kostenart varchar(255) NULL,
+    KostenartBezeichnung varchar(255) NULL,
+    BetragGebucht decimal(21,8) NULL,
+    BetragNeu decimal(21,8) NULL,
+    BetragNks smallint NULL
+)
+GO
+CREATE TABLE abaTmpZusatzkostenBelegZrdngPpsSitzungen (
+    Mandant smallint NULL,
+    Sitzung int NULL,
+    Bezeichnung varchar(255) NULL,
+    Benutzer varchar(255) NULL,
+    Datum datetime NULL,
+    DatumGeaendert datetime NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    BelegUid varchar(255) NULL,
+    BelegPosUid varchar(255) NULL,
+    Positionstext varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    VariantenText varchar(255) NULL,
+    Kostenart varchar(255) NULL,
+    KostenartBezeichnung varchar(255) NULL,
+    GesamtpreisEW decimal(21,8) NULL,
+    EwWkz varchar(255) NULL,
+    EwNks smallint NULL
+)
+GO
+CREATE TABLE abaTmpZusatzkostenBelegZrdngPps (
+    ID int NULL,
+    ErfassungsID int NULL,
+    Mandant smallint NULL,
+    BelID int NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Variante varchar(255) NULL,
+    Zusatztext varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    VariantenText varchar(255) NULL,
+    FaIstBeendet smallint NULL,
+    Kostenart varchar(255) NULL,
+    KostenartBezeichnung varchar(255) NULL,
+    BetragGebucht decimal(21,8) NULL,
+    BetragNeu decimal(21,8) NULL,
+    BetragNks smallint NULL
+)
+GO

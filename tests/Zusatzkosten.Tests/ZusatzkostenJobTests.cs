@@ -1,0 +1,150 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using belnetor.Sage100.Wawi.Zusatzkosten.Helper;
+using Dapper;
+using RenlarexHost;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Xunit;
+using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Zusatzkosten.Tests
+{
+    /// <summary>
+    /// The additional-cost jobs (ZK-01 … ZK-10) on the company of data/: goods receipt EK 2 (type EEW with additional
+    /// costs, position 401 of 48 pieces in the batches CH-1 (30) and CH-2 (18)), its freight 24.00 and customs 6.00 split
+    /// onto the position, the cost types FRACHT and ZOLL of one area for all documents.
+    /// </summary>
+    public class ZusatzkostenJobTests
+    {
+        private static readonly Lazy<string> Template = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "zk-template-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
+            var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
+            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql" }.Select(f => Path.Combine(data, f)));
+            return file;
+        });
+
+        private static string NewDatabase()
+        {
+            var file = Path.Combine(Path.GetTempPath(), "zk-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(Template.Value, file);
+            return file;
+        }
+
+        /// <summary>The host runner with the GARRITIX plug-in of the additional costs (each run registers its handlers anew).</summary>
+        private static int Run(string db, params string[] args)
+        {
+            GarritixDefinitionManager.Clear();
+            var plugin = typeof(belnetor.Sage100.Wawi.Zusatzkosten.GARRITIX.GarritixHandler).Assembly.Location;
+            return Program.Main(new[] { "--db", db, "--plugin", plugin }.Concat(args).ToArray());
+        }
+
+        /// <summary>The goods receipt with the handler of the additional costs registered, as the runner fires its events.</summary>
+        private static Beleg GoodsReceipt(Mandant man)
+        {
+            GarritixDefinitionManager.Clear();
+            GarritixDefinitionManager.Register(new belnetor.Sage100.Wawi.Zusatzkosten.GARRITIX.GarritixHandler());
+            var beleg = new Beleg(man, Erfassungsart.Einkauf);
+            Assert.True(beleg.Load(2));
+            return beleg;
+        }
+
+        // ZK-01: loading the document loads its additional costs with their cost types and the split onto the position.
+        [Fact]
+        public void BelegLoad_LoadsCostsWithTypesAndSplit()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                var kosten = BasicFunctions.GetBelegZusatzkosten(man, beleg);
+                Assert.Equal(new[] { "FRACHT", "ZOLL" }, kosten.Select(k => k.Kostenart).OrderBy(k => k).ToArray());
+                Assert.Equal(24m, kosten.Single(k => k.Kostenart == "FRACHT").GesamtBetragEw);
+                Assert.Equal("Zoll", kosten.Single(k => k.Kostenart == "ZOLL").ZusatzkostenArt.Bezeichnung);
+                Assert.Equal(30m, kosten.SelectMany(k => k.ZusatzkostenSplit).Sum(s => s.BetragEW));
+            }
+        }
+
+        // ZK-01: before the save the document's calculated costs ask for the price-calculation licence (app 10), which
+        // the licence library refuses: the save is cancelled with the licence's errors on the document.
+        [Fact]
+        public void BelegBeforeSave_StopsAtLicence()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                Assert.False(GarritixDefinitionManager.Fire(new GarritixContextBelegBeforeSave(man, L.BelegBeforeSave, beleg)));
+                Assert.NotEqual(0, beleg.Errors.NumberOfErrors);
+            }
+        }
+
+        // ZK-01 rules: recalculating sets the position's accounting total only on a document type with additional costs;
+        // a type without them (mode 0) is left as it is.
+        [Fact]
+        public void BelegRecalculate_OnlyOnTypesWithCosts()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegRecalculate, beleg)));
+                Assert.Equal(12m, Convert.ToDecimal(beleg.Positionen.First().UserProperties["USER_GesamtpreisInternEwFibu"].Value));
+            }
+            var db = NewDatabase();
+            using (var man = HostSession.Open(db))
+            {
+                man.MainDevice.RealConnection.Execute("UPDATE ELBELOREKBelegarten SET USER_ZusatzkostenModus = 0 WHERE Kennzeichen = 'EEW'");
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegRecalculate, beleg)));
+                Assert.Null(beleg.Positionen.First().UserProperties["USER_GesamtpreisInternEwFibu"].Value as decimal?);
+            }
+        }
+
+        // ZK-03: deleting the document deletes its additional costs and their split (host runner, garritix BelegDelete).
+        [Fact]
+        public void BelegDelete_DeletesCostsAndSplit()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "garritix", "BelegDelete", "BelID=2", "Erfassungsart=EK"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaEKBelegeZusatzkosten WHERE BelID = 2"));
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaEKBelegeZusatzkostenSplit WHERE BelID = 2"));
+            }
+        }
+
+        // ZK-09: the hand-over to the batch costs (050's BasicFunctions, found by name) recalculates the batches of the
+        // goods receipt: purchase price plus (24.00 + 6.00) / 48 per unit.
+        [Fact]
+        public void ChargenKostenFactory_RecalculatesBatchesOfDocument()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var factory = typeof(BasicFunctions).Assembly.GetType("belnetor.Sage100.Wawi.Zusatzkosten.Helper.ChargenKostenFactory");
+                var count = factory.GetMethod("ChargenKostenRecalculateBelegChargenpreisEinkauf", BindingFlags.Public | BindingFlags.Static).Invoke(null, new object[] { man, 2 });
+                Assert.Equal(2, count);
+                Assert.Equal(3.625m, man.MainDevice.RealConnection.QueryFirst<decimal>("SELECT USER_EK FROM ELBELORChargen WHERE Charge = 'CH-1'"));
+            }
+        }
+
+        // ZK-10: the licences of the additional costs (price calculation app 10, assignment app 45) are refused.
+        [Fact]
+        public void Licences_AreRefused()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                Assert.False(LicenseProvider.HatLizenzZusatzkostenMitPreiskalkulation(man, true));
+                Assert.False(LicenseProvider.HatLizenzZusatzkostenMitBelegzuordnung(man, true));
+            }
+        }
+    }
+}
