@@ -6,6 +6,7 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngChargenSitzungen (
     Benutzer varchar(255) NULL,
     Datum datetime NULL,
     DatumGeaendert datetime NULL,
+    Erfassungsart int NULL,
     BelID int NULL,
     BelPosID int NULL,
     BelegUid varchar(255) NULL,
@@ -21,11 +22,12 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngChargenSitzungen (
     KostenartBezeichnung varchar(255) NULL,
     GesamtpreisEW decimal(21,8) NULL,
     EwWkz varchar(255) NULL,
-    EwNks smallint NULL
+    EwNks smallint NULL,
+    Timestamp rowversion NULL
 )
 GO
 CREATE TABLE abaTmpZusatzkostenBelegZrdngChargen (
-    ID int NULL,
+    ID int IDENTITY(1,1) NOT NULL,
     ErfassungsID int NULL,
     Mandant smallint NULL,
     Artikelnummer varchar(255) NULL,
@@ -41,7 +43,8 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngChargen (
     KostenartBezeichnung varchar(255) NULL,
     BetragGebucht decimal(21,8) NULL,
     BetragNeu decimal(21,8) NULL,
-    BetragNks smallint NULL
+    BetragNks smallint NULL,
+    Timestamp rowversion NULL
 )
 GO
 CREATE TABLE abaTmpZusatzkostenBelegZrdngPpsSitzungen (
@@ -51,6 +54,7 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngPpsSitzungen (
     Benutzer varchar(255) NULL,
     Datum datetime NULL,
     DatumGeaendert datetime NULL,
+    Erfassungsart int NULL,
     BelID int NULL,
     BelPosID int NULL,
     BelegUid varchar(255) NULL,
@@ -66,7 +70,8 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngPpsSitzungen (
     KostenartBezeichnung varchar(255) NULL,
     GesamtpreisEW decimal(21,8) NULL,
     EwWkz varchar(255) NULL,
-    EwNks smallint NULL
+    EwNks smallint NULL,
+    Timestamp rowversion NULL
 )
 GO
 CREATE TABLE abaTmpZusatzkostenBelegZrdngPps (
@@ -87,6 +92,7 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngPps (
     KostenartBezeichnung varchar(255) NULL,
     BetragGebucht decimal(21,8) NULL,
     BetragNeu decimal(21,8) NULL,
-    BetragNks smallint NULL
+    BetragNks smallint NULL,
+    Timestamp rowversion NULL
 )
 GO

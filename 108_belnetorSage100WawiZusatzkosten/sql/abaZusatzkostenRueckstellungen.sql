@@ -1,6 +1,6 @@
 -- Additional costs (108): accruals and their postings (and the t-tables of the postings in progress)
 CREATE TABLE abaZusatzkostenRueckstellungen (
-    ID int NULL,
+    ID int IDENTITY(1,1) NOT NULL,
     Mandant smallint NULL,
     Kreditor varchar(255) NULL,
     RueckstellungsOP varchar(255) NULL,
@@ -18,7 +18,7 @@ CREATE TABLE tAbaZusatzkostenRueckstellungen (
 )
 GO
 CREATE TABLE abaZusatzkostenRueckstellungsBuchungen (
-    ID int NULL,
+    ID int IDENTITY(1,1) NOT NULL,
     Mandant smallint NULL,
     Kreditor varchar(255) NULL,
     RueckstellungsOpID int NULL,

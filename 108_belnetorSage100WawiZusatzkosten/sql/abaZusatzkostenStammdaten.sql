@@ -29,14 +29,14 @@ CREATE TABLE abaZusatzkostenBereiche (
 )
 GO
 CREATE TABLE abaZusatzkostenBereicheBelegarten (
-    ID int NULL,
+    ID int IDENTITY(1,1) NOT NULL,
     Mandant smallint NULL,
     Belegkennzeichen varchar(255) NULL,
     ZusatzkostenBereichID int NULL
 )
 GO
 CREATE TABLE abaZusatzkostenBereicheLieferbedingungen (
-    ID int NULL,
+    ID int IDENTITY(1,1) NOT NULL,
     Mandant smallint NULL,
     Lieferbedingung varchar(255) NULL,
     ZusatzkostenBereichID int NULL

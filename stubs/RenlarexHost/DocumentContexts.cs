@@ -167,6 +167,9 @@ namespace RenlarexHost
                 case L.BelegAfterDelete:
                 case L.BelegVorsystemAfterDelete:
                     return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
+                case L.BelegServiceBeforeServiceCall:
+                case L.BelegServiceBeforeServiceCall_V711:
+                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -47,6 +47,14 @@ namespace Zusatzkosten.Tests
             return Program.Main(new[] { "--db", db, "--plugin", plugin }.Concat(args).ToArray());
         }
 
+        /// <summary>The host runner with the RealTimeData plug-in of the additional costs (macros).</summary>
+        private static int RunMacro(string db, params string[] args)
+        {
+            GarritixDefinitionManager.Clear();
+            var plugin = typeof(belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung.BelegZuordnungChargeInsertChargenToErfassung).Assembly.Location;
+            return Program.Main(new[] { "--db", db, "--plugin", plugin, "macro" }.Concat(args).ToArray());
+        }
+
         /// <summary>The goods receipt with the handler of the additional costs registered, as the runner fires its events.</summary>
         private static Beleg GoodsReceipt(Mandant man)
         {
@@ -120,6 +128,28 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaEKBelegeZusatzkosten WHERE BelID = 2"));
                 Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaEKBelegeZusatzkostenSplit WHERE BelID = 2"));
             }
+        }
+
+        // ZK-08: the service call on the selected purchase position opens an assignment session for it.
+        // ZK-07: the session's macros add the article's batches to it and remove them again while they carry no amount.
+        [Fact]
+        public void BatchAssignmentSession_OpenFillEmpty()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "garritix", "BelegServiceBeforeServiceCall", "BelID=2", "Erfassungsart=EK", "Position=1",
+                "ServiceCall=BelnetorZusatzkostenBelegzuordnungChargenPrepareBelegPositionErfassungSitzung"));
+            int sitzung;
+            using (var man = HostSession.Open(db))
+            {
+                sitzung = man.MainDevice.RealConnection.QueryFirst<int>("SELECT Sitzung FROM abaTmpZusatzkostenBelegZrdngChargenSitzungen WHERE BelID = 2 AND BelPosID = 401");
+                Assert.Equal("A-100", man.MainDevice.RealConnection.QueryFirst<string>("SELECT Artikelnummer FROM abaTmpZusatzkostenBelegZrdngChargenSitzungen WHERE Sitzung = @sitzung", new { sitzung }));
+            }
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungChargeInsertChargenToErfassung", "_FilterErfassungsID=" + sitzung, "_FilterArtikelnummer=A-100"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(new[] { "CH-1", "CH-2" }, man.MainDevice.RealConnection.Query<string>("SELECT Charge FROM abaTmpZusatzkostenBelegZrdngChargen WHERE ErfassungsID = @sitzung ORDER BY Charge", new { sitzung }).ToArray());
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungChargeRemoveEmptyChargenFromErfassung", "_FilterErfassungsID=" + sitzung));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaTmpZusatzkostenBelegZrdngChargen WHERE ErfassungsID = @sitzung", new { sitzung }));
         }
 
         // ZK-09: the hand-over to the batch costs (050's BasicFunctions, found by name) recalculates the batches of the
