@@ -167,6 +167,13 @@ namespace RenlarexHost
                 case L.BelegAfterDelete:
                 case L.BelegVorsystemAfterDelete:
                     return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
+                case L.BelegToBelegContainer:
+                case L.BelegToBelegProxyContainer:
+                    PrintContainer = container;
+                    return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
+                case L.BelegContainerToBeleg:
+                case L.BelegProxyContainerToBeleg:
+                    return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
                 case L.BelegServiceBeforeServiceCall:
                 case L.BelegServiceBeforeServiceCall_V711:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);

@@ -29,5 +29,5 @@ GO
 UPDATE ELBELOREKBelegePositionen SET GesamtpreisInternEW = 12 WHERE Mandant = 1 AND BelPosID = 401
 GO
 -- the goods-receipt type counts as delivered (quantity and costs of its positions enter the batch price)
-UPDATE ELBELOREKBelegarten SET GGGeliefert = 1, GGGeliefertWirkung = 1, GGBerechnet = 0, GGBerechnetWirkung = 0 WHERE Kennzeichen = 'EEW'
+UPDATE ELBELOREKBelegarten SET GGGeliefert = -1, GGGeliefertWirkung = 1, GGBerechnet = 0, GGBerechnetWirkung = 0 WHERE Kennzeichen = 'EEW'
 GO
