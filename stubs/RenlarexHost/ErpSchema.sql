@@ -2858,4 +2858,10 @@ GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
+-- 050/161 (batch costs): the batch's key "article::variant::batch" the batch-cost statements join on
+ALTER TABLE ELBELORChargen ADD abaArtikelCharge varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
 GO

@@ -20,6 +20,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using Renlarex.Core.Data;
 using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 
 namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper

@@ -6,6 +6,10 @@ namespace Renlarex.Licensing.OfficeLine
         Pps = 1024,
         LimitiertVariantesEin = 2048,
         ERPAnbindung = 4096,
-        Manufacturing2 = 8192
+        Manufacturing2 = 8192,
+        /// <summary>Framework contracts (OfficeLine Prof/Prem).</summary>
+        Rahmenvertraege = 16384,
+        OlRahmenvertrag = Rahmenvertraege,
+        SB_RV = Rahmenvertraege
     }
 }
