@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using belnetor.Waage.Core;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.Waage;
 using Renlarex.Core.ExecutableProcess;

@@ -8,6 +8,7 @@ using belnetor.Sage100.Wawi.Waage;
 using belnetor.Sage100.Wawi.Waage.Helpers;
 using belnetor.Sage100.Wawi.Waage.RENROZO.Helper;
 using Renlarex.Core.ExecutableProcess;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 using Renlarex.Core.MultiUser;
 using Renlarex.OfficeLine.Engine;
 

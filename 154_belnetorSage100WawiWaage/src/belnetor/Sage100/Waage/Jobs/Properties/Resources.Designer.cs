@@ -54,5 +54,37 @@ namespace belnetor.Sage100.Waage.Jobs.Properties
                 return ResourceManager.GetString("InfoProcessingPrintAbfBelege", resourceCulture);
             }
         }
+
+        internal static string InfoProcessingAbrufVerpackVDataWaage
+        {
+            get
+            {
+                return ResourceManager.GetString("InfoProcessingAbrufVerpackVDataWaage", resourceCulture);
+            }
+        }
+
+        internal static string InfoProcessingImportVerpackVData
+        {
+            get
+            {
+                return ResourceManager.GetString("InfoProcessingImportVerpackVData", resourceCulture);
+            }
+        }
+
+        internal static string InfoProcessingUploadVerpackVOrder
+        {
+            get
+            {
+                return ResourceManager.GetString("InfoProcessingUploadVerpackVOrder", resourceCulture);
+            }
+        }
+
+        internal static string InfoProcessingPrintWiegeschein
+        {
+            get
+            {
+                return ResourceManager.GetString("InfoProcessingPrintWiegeschein", resourceCulture);
+            }
+        }
     }
 }
