@@ -2749,3 +2749,13 @@ ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint 
 GO
 ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
 GO
+-- 104/105/008 belnetor.Sage100.Wawi.VerpackVerordnung: the batches of document positions under their ELBELOR names, internal position total
+GO
+CREATE VIEW ELBELORVKBelegePositionenChargen AS SELECT * FROM KHKVKBelegePositionenChargen
+GO
+CREATE VIEW ELBELOREKBelegePositionenChargen AS SELECT * FROM KHKEKBelegePositionenChargen
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO

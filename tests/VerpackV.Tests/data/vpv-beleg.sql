@@ -14,11 +14,16 @@ VALUES (1, 9001, 'VRE', 9001, '2026-01-15', 2026, 202601, 'D10000', 'DE', 'EUR')
 GO
 DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID = 9001
 GO
-INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis)
-VALUES (1, 9001, 9101, 1, 1, 'VPV-100', 0, 'Artikel im Versandkarton', 'Stk', 10, 10, 2.5, 25)
+INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, GesamtpreisInternEW)
+VALUES (1, 9001, 9101, 1, 1, 'VPV-100', 0, 'Artikel im Versandkarton', 'Stk', 10, 10, 2.5, 25, 25)
 GO
 -- document type VRE counts as delivered (GGGeliefert, effect +1)
 DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VRE'
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, GGGeliefert, GGGeliefertWirkung) VALUES ('VRE', -1, 1)
+GO
+-- VPV-02: the company setting "document types of the packaging regulation, sales" (property 250207104) names VRE
+DELETE FROM KHKMandanten WHERE Mandant = 1 AND Eigenschaft = 250207104
+GO
+INSERT INTO KHKMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250207104, 0, '*', 'VRE')
 GO

@@ -1,0 +1,56 @@
+-- Checkweigher results imported by 154 VerpackVManager.Import (VerpackVData): one row per order statistic
+-- (file *Statistik*) and one per weighed sample (file *Gewichte*); the columns are the properties of Statistik/OrderIn.
+CREATE TABLE dalnoViaVerpackVStatistic (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    OrderNo varchar(50) NULL,
+    ChargeNo varchar(50) NULL,
+    MachineNo int NOT NULL DEFAULT 0,
+    Product_No varchar(50) NULL,
+    Product_Name varchar(255) NULL,
+    Product_Target decimal(18,4) NOT NULL DEFAULT 0,
+    Tare decimal(18,4) NOT NULL DEFAULT 0,
+    Taremode int NOT NULL DEFAULT 0,
+    TU2 decimal(18,4) NOT NULL DEFAULT 0,
+    TU1 decimal(18,4) NOT NULL DEFAULT 0,
+    TO1 decimal(18,4) NOT NULL DEFAULT 0,
+    TO2 decimal(18,4) NOT NULL DEFAULT 0,
+    Decimals int NOT NULL DEFAULT 0,
+    Unit varchar(20) NULL,
+    TU1P decimal(18,4) NOT NULL DEFAULT 0,
+    TU2P decimal(18,4) NOT NULL DEFAULT 0,
+    TU2Cnt int NOT NULL DEFAULT 0,
+    TU1Cnt int NOT NULL DEFAULT 0,
+    OkCnt int NOT NULL DEFAULT 0,
+    TO1Cnt int NOT NULL DEFAULT 0,
+    TO2Cnt int NOT NULL DEFAULT 0,
+    TotCnt int NOT NULL DEFAULT 0,
+    NVCnt int NOT NULL DEFAULT 0,
+    TotWgt decimal(18,4) NOT NULL DEFAULT 0,
+    Average decimal(18,4) NOT NULL DEFAULT 0,
+    Sigma decimal(18,4) NOT NULL DEFAULT 0,
+    MaxWgt decimal(18,4) NOT NULL DEFAULT 0,
+    MinWgt decimal(18,4) NOT NULL DEFAULT 0,
+    Result varchar(255) NULL
+)
+GO
+CREATE TABLE dalnoViaVerpackVOrder (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    OrderNo varchar(50) NULL,
+    MachineNo int NOT NULL DEFAULT 0,
+    ChargeNo varchar(50) NULL,
+    Product_No varchar(50) NULL,
+    Product_Name varchar(255) NULL,
+    Product_Target decimal(18,4) NOT NULL DEFAULT 0,
+    Gross decimal(18,4) NOT NULL DEFAULT 0,
+    Tare decimal(18,4) NOT NULL DEFAULT 0,
+    Net decimal(18,4) NOT NULL DEFAULT 0,
+    Dev decimal(18,4) NOT NULL DEFAULT 0,
+    Decimals int NOT NULL DEFAULT 0,
+    Unit varchar(20) NULL,
+    Zone varchar(20) NULL,
+    Zeitpunkt varchar(50) NULL,
+    AlibiNr int NOT NULL DEFAULT 0
+)
+GO
