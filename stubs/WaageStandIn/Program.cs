@@ -1,6 +1,7 @@
 // Console start of the scale stand-in: WaageStandIn.exe <protocol> <port> [load-kg]
 // protocol: bosche | kern | kxs | mettler | rhewa | s7. Lines on standard input change the state:
 // "load 12.5" (weight on the platform), "moving on|off", "silent on|off", "show".
+// WaageStandIn.exe ftp <port> <folder> [user] [password]: the checkweigher's FTP server (FtpStandIn) over a folder.
 using System;
 using System.Globalization;
 
@@ -14,6 +15,16 @@ namespace belnetor.Stubs.WaageStandIn
             {
                 Console.Error.WriteLine("usage: WaageStandIn <bosche|kern|kxs|mettler|rhewa|s7> <port> [load-kg]");
                 return 2;
+            }
+            if (args[0] == "ftp" && args.Length > 2)
+            {
+                var ftp = new FtpStandIn(int.Parse(args[1], CultureInfo.InvariantCulture), args[2],
+                    args.Length > 3 ? args[3] : "waage", args.Length > 4 ? args[4] : "waage");
+                ftp.Start();
+                Console.WriteLine("ftp on 127.0.0.1:{0} over {1}", ftp.Port, ftp.Root);
+                while (Console.ReadLine() != null) { }
+                System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
+                return 0;
             }
             var scale = new ScaleStandIn(args[0], int.Parse(args[1], CultureInfo.InvariantCulture));
             if (args.Length > 2)
