@@ -97,7 +97,7 @@ namespace SqlServerStandIn
             var sql = TSqlTranslator.Restore(code.Substring(s, e - s).Trim(), literals);
             if (TSqlTranslator.IsWord(sql, 0, "EXEC") || TSqlTranslator.IsWord(sql, 0, "EXECUTE") || TSqlTranslator.IsWord(sql, 0, "DECLARE")
                 || TSqlTranslator.IsWord(sql, 0, "RETURN") || TSqlTranslator.IsWord(sql, 0, "PRINT") || Regex.IsMatch(sql, @"^(SET|SELECT)\s+@\w+\s*=", RegexOptions.IgnoreCase)
-                || Regex.IsMatch(sql, @"^SET\s+(NOCOUNT|ANSI_NULLS|QUOTED_IDENTIFIER|XACT_ABORT|DATEFIRST|ARITHABORT)\b", RegexOptions.IgnoreCase))
+                || Regex.IsMatch(sql, @"^SET\s+(NOCOUNT|ANSI_NULLS|QUOTED_IDENTIFIER|XACT_ABORT|DATEFIRST|DATEFORMAT|ARITHABORT)\b", RegexOptions.IgnoreCase))
                 control = true;
             return sql.Length == 0 ? new List<TSqlNode>() : new List<TSqlNode> { new TSqlStatement { Sql = sql } };
         }
