@@ -216,16 +216,18 @@ namespace Renlarex.OfficeLine.Data
         }
 
         public int ExecuteNonQuery(string sql) => NewCommand(sql).ExecuteNonQuery();
+        public int ExecuteNonQuery(string sql, bool useTransaction) => ExecuteNonQuery(sql);
         public int ExecuteNonQuery(string sql, bool useTransaction, bool ignoreErrors)
         {
             try { return ExecuteNonQuery(sql); }
             catch (DbException) when (ignoreErrors) { return 0; }
         }
         public int ExecuteNonQuery(IGenericCommand cmd) => cmd.DbCommand.ExecuteNonQuery();
-        public bool TryExecuteNonQuery(string sql)
+        /// <summary>Runs the statement; a database error is reported in the result's state instead of thrown.</summary>
+        public GenericCommandExecuteResult TryExecuteNonQuery(string sql)
         {
-            try { ExecuteNonQuery(sql); return true; }
-            catch (DbException) { return false; }
+            try { return new GenericCommandExecuteResult(true, ExecuteNonQuery(sql), null); }
+            catch (DbException ex) { return new GenericCommandExecuteResult(false, 0, ex); }
         }
 
         public IGenericReader ExecuteReader(string sql) => new GenericReader(NewCommand(sql).ExecuteReader());

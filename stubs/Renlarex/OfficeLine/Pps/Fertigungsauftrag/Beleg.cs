@@ -14,8 +14,16 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         private readonly Mandant _mandant;
 
         public Beleg(Mandant mandant) { _mandant = mandant; }
+        public Beleg() { }
+
+        public bool IstBegonnen { get; set; }
+        public bool IstEingelastet { get; set; }
 
         public int BelegHandle { get; set; }
+        /// <summary>The handle of an order not saved yet.</summary>
+        public int BelegHandleIntern { get; set; }
+        /// <summary>The handles of the positions removed since loading, as a list of the expression parser (Expression.Count/Parse).</summary>
+        public string PositionenDeleted { get; set; }
         public int StrukturHandle { get; set; }
         public string Artikelnummer { get; set; } = string.Empty;
         public int AuspraegungsHandle { get; set; }
@@ -26,11 +34,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal IstMenge { get; set; }
         public bool IstAktiv { get; set; }
         public bool IstBeendet { get; set; }
-        public List<BelegPosition> Positionen { get; } = new List<BelegPosition>();
+        public BelegPositionCollection Positionen { get; } = new BelegPositionCollection();
         /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
         public List<Beleg> Belege { get; } = new List<Beleg>();
         /// <summary>The order's originators (ELBELORPpsFaBelegeBedarfVerursacher), read by Load, written by Save.</summary>
-        public List<BelegVerursacher> VerursacherCollection { get; } = new List<BelegVerursacher>();
+        public BelegVerursacherCollection VerursacherCollection { get; set; } = new BelegVerursacherCollection();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
         public string Variante { get; set; } = string.Empty;
         public string Bezeichnung1 { get; set; } = string.Empty;
@@ -48,7 +56,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public short Belegjahr { get; set; }
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
 
         public void Initialize()
         {
@@ -129,6 +137,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 IstMenge = r.GetDecimal("Istmenge");
                 IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
                 IstBeendet = r.GetDBBoolean("IstBeendet");
+                IstBegonnen = !ConversionHelper.IsNullValue(r["IstBegonnen"]) && r.GetDBBoolean("IstBegonnen");
+                IstEingelastet = !ConversionHelper.IsNullValue(r["IstEingelastet"]) && r.GetDBBoolean("IstEingelastet");
                 Belegjahr = ConversionHelper.ToInt16(r["Belegjahr"]);
                 UserDefinedFields.Clear();
                 for (int i = 0; i < r.FieldCount; i++)
@@ -174,6 +184,9 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             return true;
         }
     
+        public void Recalc() => Recalc(false);
+        public bool Einlasten() => Einlasten(false);
+
         /// <summary>Recalculates the target quantities of the positions from the order's production quantity
         /// (quantity per unit × Fertigungsmenge, once-only quantities as they are).</summary>
         public void Recalc(bool mitUnterbaugruppen)

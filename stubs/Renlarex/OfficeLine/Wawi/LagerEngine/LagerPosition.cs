@@ -8,6 +8,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         /// <summary>The stock row (ELBELORLagerplatzbestaende.BestandsID).</summary>
         public int BestandsHandle { get; set; }
         public string Kurzbezeichnung { get; set; } = string.Empty;
+        public string Mengeneinheit { get; set; }
+        public int PicklistenPositionsHandle { get; set; }
+        public int LaufendeNummer { get; set; }
         public decimal Menge { get; set; }
         public decimal MengeBasis { get; set; }
         public string Text { get; set; } = string.Empty;
