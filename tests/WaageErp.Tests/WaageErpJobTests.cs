@@ -34,7 +34,7 @@ namespace WaageErp.Tests
             return macro.Run(rig.Man, prms, out cancel, out message);
         }
 
-        // SCALE-16: the order of FA 2001 for the checkweigher: open quantity, numeric article, batch, net target and tare
+        // SCALE-16: the order of FA 2001 for the checkweigher: open quantity, numeric article, name cut to 25, batch, net target and tare
         // (gross − net sales weight) in grams, saved as Order_<BelID>.xml in the scale's upload folder.
         [Fact]
         public void VerpackVHelper_builds_and_saves_the_order()
@@ -47,6 +47,7 @@ namespace WaageErp.Tests
 
                 Assert.Equal(160m, order.OrderTarget);
                 Assert.Equal(4711, order.Product_No);
+                Assert.Equal("KAFFEE 500G VAKUUMPACKUNG", order.Product_Name);
                 Assert.Equal(500m, order.Product_Target);
                 Assert.Equal(50m, order.Tare);
                 Assert.Equal(TareMode.Field, order.Taremode);

@@ -27,7 +27,7 @@ GO
 DELETE FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID IN (2001, 2002)
 GO
 INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt, USER_ChargePalVorlage)
-VALUES (2001, 1, 0, 2026, 2001, '4711', 'Kaffee 500 g', 'KAFFEE 500G VAKUUMPACKUNG', 200, 200, 40, '2026-12-18', '2026-12-19', -1, 0, 0, 0, 'EF', -1, 0, '', 'CH-2001'),
+VALUES (2001, 1, 0, 2026, 2001, '4711', 'Kaffee 500 g', 'KAFFEE 500G VAKUUMPACKUNG GEMAHLEN', 200, 200, 40, '2026-12-18', '2026-12-19', -1, 0, 0, 0, 'EF', -1, 0, '', 'CH-2001'),
        (2002, 1, 0, 2026, 2002, 'X-1', 'Kaffee lose', 'KAFFEE LOSE', 10, 10, 0, '2026-12-18', '2026-12-19', 0, 0, 0, 0, 'EF', -1, 0, '', 'CH-2002')
 GO
 DELETE FROM abaWaage WHERE Mandant = 1 AND WaageId = 3

@@ -129,6 +129,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 BelegHandle = belegHandle;
                 StrukturHandle = r.GetInt32("StrukturID");
                 Artikelnummer = r.GetString("Artikelnummer");
+                Matchcode = r.GetString("Matchcode");
                 AuspraegungsHandle = r.GetInt32("AuspraegungID");
                 PlatzHandle = r.GetInt32("PlatzID");
                 Fertigungsart = r.GetString("Fertigungsart");
