@@ -155,7 +155,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         Arbeitsgang = 10,
         Mitarbeiter = 11,
         Anlagen = 12,
-        FaFertigmeldung = 13
+        FaFertigmeldung = 13,
+        FaMaterialPosition = 14
     }
 
     public enum EtikettTypen

@@ -27,6 +27,8 @@ using Beleg = Renlarex.OfficeLine.Wawi.BelegEngine.Beleg;
 using BelegPosition = Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition;
 using FaBeleg = Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg;
 using FaBelegPosition = Renlarex.OfficeLine.Pps.Fertigungsauftrag.BelegPosition;
+using ArtikelData = belnetor.Sage100.Wawi.Etikettierung.Data.ArtikelData;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
 {
@@ -103,7 +105,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
             {
                 DruckArtikelItem tempItem = new DruckArtikelItem(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction());
                 bool manPropReadStammdaten = MandantPropertyHelper.GetReadStammdaten(_mandant);
-                bool manPropOhneNachfrageDrucken = beleg.Erfassungsart == 4000 && _mandant.PropertyManager.GetValue(250200325).ToBoolean();
+                bool manPropOhneNachfrageDrucken = (int)beleg.Erfassungsart == 4000 && _mandant.PropertyManager.GetValue(250200325).ToBoolean();
                 bool manPropReadOnlyArtikelPreisVK = _mandant.PropertyManager.GetValue(250200310).ToBoolean();
                 bool manPropAnzahlAenderbar = _mandant.PropertyManager.GetValue(250200307).ToBoolean();
 
@@ -591,7 +593,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
             ChargeSerienNrModes mode = ChargeSerienNrModes.Keine;
 
             //Rechnung
-            if (position.Parent.Erfassungsart == 4100)
+            if ((int)position.Parent.Erfassungsart == 4100)
             {
                 var manPropDruckEtikettBeiLagerSerieFa = mandant.PropertyManager.GetValue(250200319).ToBoolean();
 
@@ -604,7 +606,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
                 else mode = ChargeSerienNrModes.Keine;
             }
             //Lieferschein
-            else if (position.Parent.Erfassungsart == 4000)
+            else if ((int)position.Parent.Erfassungsart == 4000)
             {
                 var manPropOhneNachfrageDrucken = mandant.PropertyManager.GetValue(250200320).ToBoolean();
 
@@ -642,7 +644,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
         {
             ChargeSerienNrModes mode = ChargeSerienNrModes.Keine;
 
-            if (position.Parent.Erfassungsart == 4100)
+            if ((int)position.Parent.Erfassungsart == 4100)
             {
                 var manPropDruckEtikettBeiLagerSerieFa = mandant.PropertyManager.GetValue(250200319).ToBoolean();
                 if (!manPropDruckEtikettBeiLagerSerieFa) return mode;
@@ -652,7 +654,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
                 else mode = ChargeSerienNrModes.Keine;
 
             }
-            else if (position.Parent.Erfassungsart == 4000)
+            else if ((int)position.Parent.Erfassungsart == 4000)
             {
                 var manPropOhneNachfrageDrucken = mandant.PropertyManager.GetValue(250200320).ToBoolean();
                 if (!manPropOhneNachfrageDrucken) return mode;

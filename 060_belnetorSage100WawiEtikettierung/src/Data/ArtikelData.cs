@@ -2,6 +2,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
 {
     using belnetor.Sage100.Wawi.Etikettierung.Entities;
     using belnetor.Shared.Data;
+    using ArtikelItem = belnetor.Sage100.Wawi.Etikettierung.Entities.ArtikelItem;
     using System.Collections.Generic;
     using System.Data;
     using System.Linq;

@@ -12,6 +12,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
     using System.Linq;
     using System.Text;
     using belnetor.Sage100.Integration.Data;
+    using Renlarex.Core.Data;
 
     public static class EtikettConfigData
     {

@@ -19,6 +19,8 @@ using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
+using Beleg = Renlarex.OfficeLine.Wawi.BelegEngine.Beleg;
+using BelegPosition = Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition;
 
 namespace belnetor.Sage100.Wawi.Etikettierung.Entities
 {	
@@ -475,7 +477,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Entities
             // The price is converted into home currency at the rate of the document's period. A
             // null Einzelpreis becomes 0 through Convert.ToDecimal.
             Waehrung alteWaehrung = mandant.WaehrungsManager.GetWaehrung(position.Parent.Wkz);
-            double faktor = alteWaehrung.GetRate(mandant.Id, position.Parent.Periode);
+            var faktor = alteWaehrung.GetRate(mandant.Id, position.Parent.Periode);
 
             druckArtikelItem.EinzelpreisEW = mandant.WaehrungsManager.ConvertToEigenwaehrung(Convert.ToDecimal(druckArtikelItem.Einzelpreis), alteWaehrung, faktor, position.Parent.Periode);
             druckArtikelItem.WkzEW = mandant.WaehrungsManager.WaehrungEUR.Wkz;
@@ -567,7 +569,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Entities
             }
 
             Waehrung alteWaehrung = mandant.WaehrungsManager.GetWaehrung(position.Parent.Wkz);
-            double faktor = alteWaehrung.GetRate(mandant.Id, position.Parent.Periode);
+            var faktor = alteWaehrung.GetRate(mandant.Id, position.Parent.Periode);
             druckArtikelItem.EinzelpreisEW = mandant.WaehrungsManager.ConvertToEigenwaehrung(Convert.ToDecimal(druckArtikelItem.Einzelpreis), alteWaehrung, faktor, position.Parent.Periode);
             druckArtikelItem.WkzEW = mandant.WaehrungsManager.WaehrungEUR.Wkz;
 
@@ -1123,7 +1125,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Entities
                 // period of a document.
                 MandantenPeriodenItem pInfo = mandant.MainDevice.Entities.MandantenPerioden.GetList(mandant.Id).FirstOrDefault(p => p.Beginn <= DateTime.Today && p.Ende >= DateTime.Today);
                 int periode = pInfo.PeriodeGesamt;
-                double faktor = alteWaehrung.GetRate(mandant.Id, periode);
+                var faktor = alteWaehrung.GetRate(mandant.Id, periode);
 
                 // The price is looked up for a quantity of 1 in the account's currency.
                 druckArtikelItem.Einzelpreis = BasicFunctions.GetEinzelpreis(mandant, druckArtikelItem.Artikelnummer, druckArtikelItem.AuspraegungId, 

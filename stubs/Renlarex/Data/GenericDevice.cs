@@ -206,6 +206,13 @@ namespace Renlarex.OfficeLine.Data
         public IGenericCommand CreateSqlStringCommand(string sql) => new GenericCommand(this, sql);
         public IGenericCommand CreateSqlStringCommand(string sql, bool useTransaction) => new GenericCommand(this, sql);
         public IGenericCommand CreateCommand(string sql) => new GenericCommand(this, sql);
+        /// <summary>A command of the kind given: a stored procedure runs by its name.</summary>
+        public IGenericCommand CreateCommand(GenericCommandType type, string text, bool useTransaction)
+        {
+            var cmd = new GenericCommand(this, type == GenericCommandType.StoredProcedure && text.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase) ? text.Substring(4) : text);
+            cmd.DbCommand.CommandType = type == GenericCommandType.StoredProcedure ? CommandType.StoredProcedure : CommandType.Text;
+            return cmd;
+        }
 
         internal IDbCommand NewCommand(string sql)
         {

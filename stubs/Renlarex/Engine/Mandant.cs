@@ -37,6 +37,8 @@ namespace Renlarex.OfficeLine.Engine
 
     public static class ApplicationEngine
     {
+        public static string ApplicationTitle { get; set; } = "Renlarex Office Line";
+
         public static Session CreateSession(string database, ApplicationToken token, object options, NamePasswordCredential credential)
             => new Session(HostDatabase.Resolve(database), token, credential);
     }
@@ -164,6 +166,7 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>The company's data set as the host names it: "database;company" (database = the SQLite file's name without extension).</summary>
         public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile) + ";" + Id;
         public TranslationService TranslationService { get; } = new TranslationService();
+        public AdressManager AdressManager => new AdressManager(this);
 
         /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>
         public bool ExecuteGARRITIX2(GarritixDefinitionManager.GarritixListId listId, IGarritixContext context) => GarritixDefinitionManager.Fire(context);

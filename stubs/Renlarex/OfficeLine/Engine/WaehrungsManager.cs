@@ -21,6 +21,7 @@ namespace Renlarex.OfficeLine.Engine
         }
 
         public Waehrung GetWaehrung(string kennzeichen) => new Waehrung { Kennzeichen = string.IsNullOrEmpty(kennzeichen) ? Eigen() : kennzeichen };
+        public Waehrung WaehrungEUR => GetWaehrung("EUR");
         public Waehrung GetEigenwaehrung(int periode) => GetWaehrung(Eigen());
         /// <summary>An amount in <paramref name="fremdwaehrung"/> in the company's currency (divided by the rate).</summary>
         public decimal ConvertToEigenwaehrung(decimal betrag, Waehrung fremdwaehrung) => fremdwaehrung == null || fremdwaehrung.Kurs == 0 ? betrag : betrag / fremdwaehrung.Kurs;

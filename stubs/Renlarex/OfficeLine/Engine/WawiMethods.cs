@@ -18,6 +18,7 @@ namespace Renlarex.OfficeLine.Engine
         public WawiMethods(GenericDevice device, short mandantId, PropertyManager properties) { _device = device; _mandantId = mandantId; }
 
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
+        public string FormatBelegnummer(ref short belegjahr, ref int belegnummer, int belId) => FormatBelegnummer(ref belegjahr, ref belegnummer);
 
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)

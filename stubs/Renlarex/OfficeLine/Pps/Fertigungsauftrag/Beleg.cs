@@ -46,6 +46,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public string GeaendertVon { get; set; } = string.Empty;
         public DateTime GeaendertAm { get; set; }
         public short Belegjahr { get; set; }
+        public int Belegnummer { get; set; }
+        /// <summary>The demand originator of the order (a sales document position: VerursacherHandle = its BelPosID).</summary>
+        public Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher VerursacherTyp { get; set; }
+        public int VerursacherHandle { get; set; }
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
@@ -130,6 +134,9 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
                 IstBeendet = r.GetDBBoolean("IstBeendet");
                 Belegjahr = ConversionHelper.ToInt16(r["Belegjahr"]);
+                Belegnummer = ConversionHelper.ToInt32(r["Belegnummer"]);
+                VerursacherTyp = (Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher)ConversionHelper.ToInt16(r["VerursacherTyp"]);
+                VerursacherHandle = ConversionHelper.ToInt32(r["VerursacherID"]);
                 UserDefinedFields.Clear();
                 for (int i = 0; i < r.FieldCount; i++)
                     if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))

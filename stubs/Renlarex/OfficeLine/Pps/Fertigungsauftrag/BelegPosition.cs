@@ -67,6 +67,12 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public string Schwundart { get; set; } = string.Empty;
         public decimal Schwund { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
+        public string Matchcode { get; set; } = string.Empty;
+        /// <summary>The planned unit price of the position (its Preis) in the company currency.</summary>
+        public decimal SollEinzelpreis => Preis;
+        public string Wkz { get; set; } = "EUR";
+        /// <summary>The kind of position by its resource type (MA = material).</summary>
+        public PositionstypBelegposition PositionType => RessourceTyp == "MA" ? PositionstypBelegposition.Materialposition : PositionstypBelegposition.Ressourceposition;
 
         internal void LoadArbeitsgaenge(Mandant mandant)
         {

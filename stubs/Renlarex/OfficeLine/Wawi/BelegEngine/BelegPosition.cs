@@ -127,6 +127,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         // read by the EDIFACT tools (013)
         public short Artikeltyp { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
+        public string Matchcode { get; set; }
+        public string AuspraegungText { get; set; }
+        public decimal SollEinzelpreis { get; set; }
+        /// <summary>The currency of the position: the document's.</summary>
+        public string Wkz => Parent?.Wkz;
         public decimal Gesamteigenmasse { get; set; }
         public decimal GesamtpreisInternBrutto { get; set; }
         public decimal HandelsmengeBerechnung { get; set; }

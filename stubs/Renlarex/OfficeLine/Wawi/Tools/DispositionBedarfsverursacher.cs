@@ -6,6 +6,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
     {
         None = 0,
         Kundenauftragposition = 1,
+        VerkaufsBeleg = Kundenauftragposition,
         FertigungsauftragPosition = 2,
         EkBedarf = 3,
         Einkauf = EkBedarf

@@ -9,5 +9,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short Mandant { get; set; }
         public string Name1 { get; set; }
         public string Sprache { get; set; }
+        public string Name1Value => Name1 ?? string.Empty;
+        public string SpracheValue => Sprache ?? string.Empty;
+        public string LieferStrasse { get; set; }
+        public string LieferStrasseValue => LieferStrasse ?? string.Empty;
+        public string LieferPLZ { get; set; }
+        public string LieferPLZValue => LieferPLZ ?? string.Empty;
+        public string LieferOrt { get; set; }
+        public string LieferOrtValue => LieferOrt ?? string.Empty;
     }
 }

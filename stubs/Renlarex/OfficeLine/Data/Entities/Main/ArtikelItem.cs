@@ -25,5 +25,22 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short PreiseinheitVKValue => PreiseinheitVK ?? 1;
         /// <summary>Decimals of the article's prices (the company default of 2; 255 = none set).</summary>
         public short DezimalstellenPreis { get; set; } = 2;
+        // 060 (labels)
+        public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
+        public string Langtext { get; set; }
+        public string Dimensionstext { get; set; }
+        public string DimensionstextValue => Dimensionstext ?? string.Empty;
+        public string Hersteller { get; set; }
+        public string HArtikelnummer { get; set; }
+        public string HArtikelnummerValue => HArtikelnummer ?? string.Empty;
+        public decimal? UmrechnungsfaktorVK { get; set; }
+        public decimal? UmrechnungsfaktorVPVK { get; set; }
+        public decimal? UmrechnungsFaktorLME { get; set; }
+        public short? DezimalstellenVK { get; set; }
+        public short? DezimalstellenLager { get; set; }
+        public string LagermengeneinheitValue => Lagermengeneinheit ?? string.Empty;
+        public string Verkaufsmengeneinheit { get; set; }
+        public string VerpackungseinheitVK { get; set; }
+        public int? PlatzID { get; set; }
     }
 }

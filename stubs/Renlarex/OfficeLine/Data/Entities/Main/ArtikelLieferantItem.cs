@@ -21,5 +21,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short? Wiederbeschaffungszeit { get; set; }
         public decimal? Einzelpreis { get; set; }
         public decimal? Rabattsatz { get; set; }
+        public string BestellnummerValue => Bestellnummer ?? string.Empty;
+        public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
+        public string Bezeichnung2Value => Bezeichnung2 ?? string.Empty;
     }
 }

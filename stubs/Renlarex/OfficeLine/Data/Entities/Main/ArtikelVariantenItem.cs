@@ -12,5 +12,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         /// <summary>The variant has accessory links (ELBELORArtikelVarianten.HatZubehoer, -1 = yes).</summary>
         public short? HatZubehoer { get; set; }
         public short HatZubehoerValue => HatZubehoer ?? 0;
+        public string EANNummer { get; set; }
     }
 }

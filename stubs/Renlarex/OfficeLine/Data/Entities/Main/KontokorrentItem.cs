@@ -14,5 +14,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string EUUStID { get; set; }
         public short? Erloescode { get; set; }
         public string WKz { get; set; }
+        public int AdresseValue => Adresse.GetValueOrDefault();
+        /// <summary>Prices of the account are gross prices (ERP flag -1/0).</summary>
+        public bool Preiskennzeichen { get; set; }
     }
 }

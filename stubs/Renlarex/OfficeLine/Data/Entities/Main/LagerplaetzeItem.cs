@@ -13,5 +13,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? Dimension2 { get; set; }
         public int? Dimension3 { get; set; }
         public short? Dimensionsebene { get; set; }
+        public string LagerkennungValue => Lagerkennung ?? string.Empty;
     }
 }

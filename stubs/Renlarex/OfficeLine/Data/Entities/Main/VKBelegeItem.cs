@@ -7,5 +7,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int BelID { get; set; }
         public string BelegkennzeichenValue { get; set; }
         public int LagerJobIDValue { get; set; }
+        // read from the columns without the Value suffix (EntityTable)
+        public short BelegjahrValue { get; set; }
+        public int BelegnummerValue { get; set; }
+        public string A0EmpfaengerValue { get; set; }
+        public string A0Matchcode { get; set; }
+        public int A0AdressNrValue { get; set; }
+        public int A1AdressNrValue { get; set; }
+        public string SpracheValue { get; set; }
     }
 }
