@@ -156,7 +156,14 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         Mitarbeiter = 11,
         Anlagen = 12,
         FaFertigmeldung = 13,
-        FaMaterialPosition = 14
+        FaMaterialPosition = 14,
+        // names of the GARRITIX (061) and job (028) callers: a completion report is a feedback (Abmeldung)
+        FaBelegAbmeldung = FaFertigmeldung,
+        Lagerplatbuchung = 15,
+        BelegerfassungRealtime = 16,
+        LieferscheinRealtime = 17,
+        WerkstattCafe = 18,
+        Backgrund = 19
     }
 
     public enum EtikettTypen
@@ -246,6 +253,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung
     public enum EtikettendruckModusPPS
     {
         Fertigartikel = 1,
-        FertigartikelUndRessourcen = 2
+        FertigartikelUndRessourcen = 2,
+        BelegerfassungProduktionsberestellung = 3
     }
 }

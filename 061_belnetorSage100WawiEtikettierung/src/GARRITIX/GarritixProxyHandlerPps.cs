@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using belnetor.Sage100.Wawi.Etikettierung.BusinessLogic;
-using belnetor.Sage100.Wawi.Etikettierung.BusinessLogic.Garritix;
 using belnetor.Sage100.Wawi.Etikettierung.Entities;
 using belnetor.Sage100.RealTimeData.Helper;
 using Renlarex.Core.Data;

@@ -16,7 +16,9 @@ namespace Renlarex.Core.MultiUser
         UseIt = 5,
         Write = Exclusive,
         LockWait = Wait,
-        SingleUserAccess = Exclusive
+        SingleUserAccess = Exclusive,
+        /// <summary>Exclusive; a second holder fails at once.</summary>
+        ExclusiveWithoutWait = 6
     }
 
     public class Semaphore : IDisposable

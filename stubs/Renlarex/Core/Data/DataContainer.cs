@@ -53,6 +53,7 @@ namespace Renlarex.Core.Data
         public T GetChild<T>(string name) where T : class => GetChild(name) as T;
         public void SetChild(object child, string name) => _children[name] = child;
         public void SetChild<T>(T child, string name) => _children[name] = child;
+        public void SetChild(string name, DataContainerSet child) => _children[name] = child;
         public void RemoveChild(string name) => _children.Remove(name);
     }
 }

@@ -28,6 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
+            Lagerbewegungsarten = new EntityTable<LagerbewegungsartenItem>(device, "ELBELORLagerbewegungsarten", "Bewegungsart");
             ArtikelKunden = new EntityTable<ArtikelKundenItem>(device, "ELBELORArtikelKunden", "Kunde", "Artikelnummer", "Mandant", "AuspraegungID");
             Adressenverweise = new EntityTable<AdressenverweiseItem>(device, "ELBELORAdressenVerweise", "Mandant", "Adresse", "Kategorie");
             Lagerplatzbuchungen = new EntityTable<LagerplatzbuchungenItem>(device, "ELBELORLagerplatzbuchungen", "BuchungsID", "Mandant");
@@ -65,6 +66,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
         public EntityTable<ArtikelKundenItem> ArtikelKunden { get; }
+        public EntityTable<LagerbewegungsartenItem> Lagerbewegungsarten { get; }
         public EntityTable<AdressenverweiseItem> Adressenverweise { get; }
     }
 }
