@@ -2749,3 +2749,36 @@ ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint 
 GO
 ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
 GO
+-- 060/061/028 Etikettierung (labels): the label report/printer per user and mode, the gross-price flag of accounts,
+-- customer article numbers and texts, the demand originator of a production order, the language of an address,
+-- the labelling flag of stock movement types and the label report/printer of document types
+CREATE TABLE USysabaUser (
+    Mandant smallint NOT NULL,
+    UserName varchar(255) NOT NULL,
+    Bearbeitungsart smallint NOT NULL,
+    BerichtName varchar(255) NULL,
+    DruckerName varchar(255) NULL
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD Preiskennzeichen smallint NULL
+GO
+ALTER TABLE ELBELORArtikelKunden ADD Referenznummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelKunden ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelKunden ADD Bezeichnung2 varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsFaBelege ADD VerursacherID int NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Sprache varchar(255) NULL
+GO
+ALTER TABLE ELBELORLagerbewegungsarten ADD USER_MitEtikettierung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_EtikettBericht varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettBericht varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
+GO
