@@ -6,7 +6,6 @@ using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.Shared.RealTimeData.Common;
 
-using belnetor.Sage100.Integration.Attributes;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataContainers;

@@ -13,6 +13,7 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using Dapper;
 using belnetor.Shared.Data;
+using MandantPropertyItem = belnetor.Sage100.Wawi.Etikettierung.Entities.MandantPropertyItem;
 
 namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 {

@@ -12,7 +12,6 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
     using Renlarex.OfficeLine.Wawi.BelegDatenEngine.Proxy;
     using System.Linq;
     using System.Data.SqlTypes;
-    using SDC = Renlarex.OfficeLine.Data.Sql;
     using Renlarex.Core.Tools;
     using Renlarex.OfficeLine.Shared.RealTimeData;
     using Renlarex.Shared.RealTimeData.Common.Enumerations;
@@ -30,13 +29,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
     using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
     using Renlarex.OfficeLine.Wawi.BelegDatenEngine.BdeEnums;
     using Renlarex.OfficeLine.Data.Structures.Main;
-    using Renlarex.OfficeLine.Engine.Data.PropertyManager;
     using Renlarex.OfficeLine.Shared.Tools;
     using Renlarex.Core;
-    using belnetor.Sage100.Integration.Belegerfassung;
     using belnetor.Sage100.Wawi.Etikettierung.Data;
     using belnetor.Sage100.Integration.Print;
-    using belnetor.Sage100.Integration.Support;
     using Renlarex.Shared.RealTimeData.Common.Utilities.Providers.Interfaces;
     using belnetor.Sage100.Integration.Data;
 

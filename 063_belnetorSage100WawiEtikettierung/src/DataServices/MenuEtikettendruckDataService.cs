@@ -13,7 +13,6 @@ using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Data.Entities.Main.Wawi;
 using Renlarex.OfficeLine.Data.Entities.QueryModel;
 using Renlarex.OfficeLine.Data.Tools;
-using belnetor.Sage100.Wawi.Etikettierung.Main;
 using RealTime = belnetor.Sage100.Wawi.Etikettierung.RealTimeData;
 using belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataContainers;
 using Renlarex.OfficeLine.Data.Entities.Main.WawiBase;

@@ -8,7 +8,7 @@ using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using belnetor.Sage100.Integration.Logging;
 using dp = belnetor.Sage100.Integration.Data.GenericDeviceDapper;
-using me = belnetor.Sage100.Integration.Data.MandantExtensions;
+using me = belnetor.Sage100.Integration.Data.GenericDeviceDapper;
 using belnetor.Sage100.Wawi.Etikettierung.Entities;
 using belnetor.Sage100.Wawi.Etikettierung.Data;
 

@@ -169,7 +169,12 @@ namespace Renlarex.OfficeLine.Shared.ClientActions
     public abstract class ClientLibraryExecuteBase
     {
         protected Mandant Mandant { get; private set; }
+        protected MandantBase MandantBase => Mandant;
         protected string FunctionName { get; private set; }
+        /// <summary>The data of the calling form (filled by the host before the call).</summary>
+        public Renlarex.Core.Data.DataContainer Data { get; set; } = new Renlarex.Core.Data.DataContainer();
+        protected ApplicationContext AppContext { get; private set; }
+        protected IClientActions ClientActions { get; } = null;
         /// <summary>The macro variables the client call hands back to the calling macro.</summary>
         protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
@@ -179,6 +184,7 @@ namespace Renlarex.OfficeLine.Shared.ClientActions
         {
             Mandant = mandant;
             FunctionName = functionName;
+            AppContext = new Renlarex.Shared.RealTimeData.Common.RealTimeDataContext(mandant);
             return Execute();
         }
     }

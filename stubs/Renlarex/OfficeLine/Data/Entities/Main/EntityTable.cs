@@ -39,7 +39,14 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             using (var r = cmd.ExecuteReader())
             {
                 if (!r.Read()) return null;
-                if (typeof(EntityItem).IsAssignableFrom(typeof(TItem))) return Read(r);
+                return Read(r);
+            }
+        }
+
+        /// <summary>A plain item (no entity) filled from the row: each property from the column of its name (a ...Value
+        /// property from the column without the suffix).</summary>
+        private static TItem ReadPlain(System.Data.IDataRecord r)
+        {
                 var item = new TItem();
                 foreach (var prop in typeof(TItem).GetProperties().Where(p => p.CanWrite))
                 {
@@ -53,7 +60,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
                                         : Convert.ChangeType(value, type, CultureInfo.InvariantCulture));
                 }
                 return item;
-            }
         }
 
         /// <summary>The first row matching the clause (column = value, ANDed), or null.</summary>
@@ -98,6 +104,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
 
         private TItem Read(System.Data.IDataRecord r)
         {
+            if (!typeof(EntityItem).IsAssignableFrom(typeof(TItem))) return ReadPlain(r);
             var item = new TItem();
             var entity = (EntityItem)(object)item;
             entity.Load(r);

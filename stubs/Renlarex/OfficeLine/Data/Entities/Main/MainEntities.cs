@@ -18,8 +18,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Lagerorte = new EntityTable<LagerorteItem>(device, "ELBELORLagerorte", "Mandant", "Lagerkennung");
             VKBelege = new EntityTable<VKBelegeItem>(device, "KHKVKBelege", "BelID", "Mandant");
             EKBelege = new EntityTable<EKBelegeItem>(device, "KHKEKBelege", "Mandant", "BelID");
-            VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
-            EKBelegarten = new EntityTable<EKBelegartenItem>(device, "KHKEKBelegarten", "Kennzeichen");
+            VKBelegarten = new VKBelegartenTable(device);
+            EKBelegarten = new EKBelegartenTable(device);
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
@@ -28,7 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
-            Lagerbewegungsarten = new EntityTable<LagerbewegungsartenItem>(device, "ELBELORLagerbewegungsarten", "Bewegungsart");
+            Lagerbewegungsarten = new LagerbewegungsartenTable(device);
             ArtikelKunden = new EntityTable<ArtikelKundenItem>(device, "ELBELORArtikelKunden", "Kunde", "Artikelnummer", "Mandant", "AuspraegungID");
             Adressenverweise = new EntityTable<AdressenverweiseItem>(device, "ELBELORAdressenVerweise", "Mandant", "Adresse", "Kategorie");
             Lagerplatzbuchungen = new EntityTable<LagerplatzbuchungenItem>(device, "ELBELORLagerplatzbuchungen", "BuchungsID", "Mandant");
@@ -50,8 +50,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<LagerorteItem> Lagerorte { get; }
         public EntityTable<VKBelegeItem> VKBelege { get; }
         public EntityTable<EKBelegeItem> EKBelege { get; }
-        public EntityTable<VKBelegartenItem> VKBelegarten { get; }
-        public EntityTable<EKBelegartenItem> EKBelegarten { get; }
+        public VKBelegartenTable VKBelegarten { get; }
+        public EKBelegartenTable EKBelegarten { get; }
         public EntityTable<KontokorrentItem> Kontokorrent { get; }
         public EntityTable<AdressenItem> Adressen { get; }
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
@@ -66,7 +66,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
         public EntityTable<ArtikelKundenItem> ArtikelKunden { get; }
-        public EntityTable<LagerbewegungsartenItem> Lagerbewegungsarten { get; }
+        public LagerbewegungsartenTable Lagerbewegungsarten { get; }
         public EntityTable<AdressenverweiseItem> Adressenverweise { get; }
     }
 }
