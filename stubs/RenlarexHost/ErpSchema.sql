@@ -2782,3 +2782,17 @@ ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettBericht varchar(255) NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
 GO
+ALTER TABLE ELBELORArtikel ADD USER_EtikettPreis smallint NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_KundeVKPreis varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertHinweis varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertMEProHundert varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionME varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionMenge decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionMengeNks smallint NULL
+GO

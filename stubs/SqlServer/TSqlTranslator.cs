@@ -84,6 +84,7 @@ namespace SqlServerStandIn
             code = RewriteConvert(code);
             code = RewriteCast(code);
             code = MoveTop(code);
+            code = RewriteAliasAssignments(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
             if (CreateTable.IsMatch(code))
@@ -393,6 +394,44 @@ namespace SqlServerStandIn
         {
             return i + w.Length <= code.Length && string.Compare(code, i, w, 0, w.Length, StringComparison.OrdinalIgnoreCase) == 0
                    && (i + w.Length == code.Length || !IsIdentChar(code[i + w.Length]));
+        }
+
+        private static readonly Regex AliasAssignment = new Regex(@"^(\s*)([A-Za-z_]\w*)\s*=(?!=)\s*(.+?)(\s*)$", RegexOptions.Singleline);
+
+        /// <summary>T-SQL's select item "alias = expression" -> "expression AS alias" (SQLite would compare); a variable
+        /// assignment (SELECT @v = …) stays.</summary>
+        private static string RewriteAliasAssignments(string code)
+        {
+            var sb = new System.Text.StringBuilder();
+            int pos = 0;
+            for (int i = 0; i < code.Length; i++)
+            {
+                if (!IsWord(code, i, "SELECT") || (i > 0 && IsIdentChar(code[i - 1]))) continue;
+                int start = i + 6, depth = 0, itemStart = start, end = -1;
+                var items = new List<(int, int)>();
+                for (int j = start; j < code.Length; j++)
+                {
+                    char c = code[j];
+                    if (c == '(') depth++;
+                    else if (c == ')') { if (depth == 0) { end = j; break; } depth--; }
+                    else if (c == ';' && depth == 0) { end = j; break; }
+                    else if (depth == 0 && c == ',') { items.Add((itemStart, j)); itemStart = j + 1; }
+                    else if (depth == 0 && !IsIdentChar(code[j - 1]) && (IsWord(code, j, "FROM") || IsWord(code, j, "WHERE") || IsWord(code, j, "INTO") || StartsStatement(code, j))) { end = j; break; }
+                }
+                if (end < 0) end = code.Length;
+                items.Add((itemStart, end));
+                foreach (var (a, b) in items)
+                {
+                    var m = AliasAssignment.Match(code.Substring(a, b - a));
+                    if (!m.Success) continue;
+                    sb.Append(code, pos, a - pos);
+                    sb.Append(m.Groups[1].Value + m.Groups[3].Value + " AS " + m.Groups[2].Value + m.Groups[4].Value);
+                    pos = b;
+                }
+                i = start - 1;
+            }
+            sb.Append(code, pos, code.Length - pos);
+            return sb.ToString();
         }
     }
 }

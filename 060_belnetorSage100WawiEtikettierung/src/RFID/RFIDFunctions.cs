@@ -156,11 +156,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RFID
 					case RFIDReaderHersteller.CAEN:
 						// The driver receives this helper so it can read Port, Anschluss and the
 						// label counters.
-						_readerClass = ObjectFactory.Create("belnetor.Sage100.Wawi.Etikettierung, belnetor.Sage100.Wawi.Etikettierung.CAEN", new Object[] { this });
+						_readerClass = ObjectFactory.Create("belnetor.Sage100.Wawi.Etikettierung, belnetor.Sage100.Wawi.Etikettierung.RFID.CAEN", new Object[] { this });
 						break;
 
 					case RFIDReaderHersteller.metraTec:
-						_readerClass = ObjectFactory.Create("belnetor.Sage100.Wawi.Etikettierung, belnetor.Sage100.Wawi.Etikettierung.metraTec", new Object[] { this });
+						_readerClass = ObjectFactory.Create("belnetor.Sage100.Wawi.Etikettierung, belnetor.Sage100.Wawi.Etikettierung.RFID.metraTec", new Object[] { this });
 						break;
 				}
 			}

@@ -3,8 +3,8 @@
 INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende) VALUES
  (1, 2026012, 2026, 12, '2026-12-01', '2026-12-31 23:59:59')
 GO
-INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Bezeichnung2, Basismengeneinheit, Lagermengeneinheit, Artikelgruppe, Hersteller) VALUES
- (1, 'E-100', 'ETIKETTENROLLE', 'Etikettenrolle 100x50', 'weiss', 'Stk', 'Stk', '1000', 'Rollwerk')
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Bezeichnung2, Basismengeneinheit, Lagermengeneinheit, Artikelgruppe, Hersteller, Aktiv) VALUES
+ (1, 'E-100', 'ETIKETTENROLLE', 'Etikettenrolle 100x50', 'weiss', 'Stk', 'Stk', '1000', 'Rollwerk', -1)
 GO
 INSERT INTO ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID, EANNummer) VALUES (1, 'E-100', 0, '4012345678901')
 GO
@@ -16,4 +16,11 @@ INSERT INTO abaDruckEtiketten (Mandant, ID, ConnID, DruckJobId, Artikelnummer, B
  (1, 1, 7, 1, 'E-100', 'Etikettenrolle 100x50', 2, 'Artikeletikett', 'Zebra-01', 0),
  (1, 2, 7, 1, 'E-100', 'Etikettenrolle 100x50', 1, 'Artikeletikett', 'Zebra-01', 0),
  (1, 3, 7, 1, 'E-100', 'Etikettenrolle 100x50', 1, 'Altbericht', 'Zebra-01', -1)
+GO
+-- company properties of the labels: EAN country code + company number (250200301/302), default customer (250200303)
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250200301, 0, '*', '40', 0), (1, 250200302, 0, '*', '12345', 0)
+GO
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit, Lagermengeneinheit, Aktiv) VALUES (1, 'E-200', 'FOLIE', 'Folie 20my', 'm', 'm', -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'E-200', 0)
 GO
