@@ -2796,3 +2796,13 @@ ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionMenge decimal(21,8)
 GO
 ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionMengeNks smallint NULL
 GO
+CREATE TABLE ELBELORVKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO

@@ -24,3 +24,11 @@ INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Bas
 GO
 INSERT INTO ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'E-200', 0)
 GO
+-- stock postings (ETI-05): movement type ZU prints labels, ZX does not; label report of sa in stock-posting mode (15)
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung, USER_MitEtikettierung) VALUES (1, 'ZU', 'Zugang mit Etikett', 1, -1), (1, 'ZX', 'Zugang', 1, 0)
+GO
+INSERT INTO USysabaUser (Mandant, UserName, Bearbeitungsart, BerichtName, DruckerName) VALUES (1, 'sa', 15, 'Lageretikett', 'Zebra-03')
+GO
+-- the display text row of "no variant" (AuspraegungID 0) that the stock and production labels read
+INSERT INTO ELBELORVariantenAnzeigeTexte (Mandant, AuspraegungID, AuspraegungText) VALUES (1, 0, '')
+GO

@@ -1,0 +1,129 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Sage100.Etikettierung.Jobs;
+using belnetor.Sage100.Wawi.Etikettierung;
+using belnetor.Sage100.Wawi.Etikettierung.BusinessLogic;
+using belnetor.Sage100.Wawi.Etikettierung.Entities;
+using belnetor.Sage100.Wawi.Etikettierung.GARRITIX;
+using belnetor.Sage100.Wawi.Etikettierung.RFID;
+using Renlarex.Core.Data;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
+using Renlarex.OfficeLine.Wawi.LagerEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Xunit;
+using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
+
+namespace Etikettierung.Tests
+{
+    /// <summary>One test per job of the labels (060/061/028) through the calls the host makes.</summary>
+    public class EtikettierungJobTests
+    {
+        private static string[] Prints(string dir) => Directory.Exists(Path.Combine(dir, "print")) ? Directory.GetFiles(Path.Combine(dir, "print")) : new string[0];
+
+        // ETI-01
+        [Fact]
+        public void MasterDataLabelsArePreparedQueuedAndPrinted()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var manager = new EtikettenDruckManager(man, "sa", EtikettModes.Menu, false);
+            manager.Initialize(true);
+            manager.Prepare("E-100", 0, "", "", 5m, "R-1", "RZ", new[] { new EtikettConfig { Report = "Artikeletikett", Printer = "Zebra-01", Anzahl = 2 } });
+            manager.ExecutePrepare();
+            Assert.True(manager.Print());
+
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaDruckEtiketten WHERE DruckJobId = " + manager.DruckJob.Id + " AND EANNummer = '4012345678901' AND IstGedruckt = -1"));
+            Assert.Equal("R-1", EtiDatabase.Scalar(man, "SELECT MAX(Referenznummer) FROM abaDruckEtikettenDetails WHERE DruckJobId = " + manager.DruckJob.Id));
+            var print = Assert.Single(Prints(dir));
+            Assert.Contains("Report: Artikeletikett", File.ReadAllText(print));
+            Assert.Contains("Printer: Zebra-01", File.ReadAllText(print));
+        }
+
+        // ETI-02
+        [Fact]
+        public void NextFreeEanIsWrittenAndTheFollowingOneCountsOn()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var ean = EANFunctions.GetNextFreeEAN(man);
+            Assert.Equal("4012345678918", ean);
+            Assert.Equal(1, EANFunctions.WriteEAN(man, "E-200", ean));
+            Assert.Equal(ean, EANFunctions.EANNummer(man, "E-200", 0));
+            Assert.Equal("4012345678925", EANFunctions.GetNextFreeEAN(man));
+        }
+
+        // ETI-03
+        [Fact]
+        public void RfidTagGetsTheSgtinOfTheArticle()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            File.WriteAllText(Path.Combine(dir, "COM7.tags"), "E200AAAA0000000000000001\n");
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-rfid.sql");
+            var rfid = new RFIDFunctions(man, "E-100", new Renlarex.OfficeLine.Shared.ApplicationStateInfo());
+            rfid.ConnectReader();
+            rfid.Write();
+            rfid.CloseReader();
+
+            Assert.Equal(1, rfid.EtikettenBeschrieben);
+            Assert.Equal(rfid.SGTIN, File.ReadAllText(Path.Combine(dir, "COM7.tags")).Trim());
+            Assert.StartsWith("30", rfid.SGTIN);
+            Assert.Equal(1, EtiDatabase.Count(man, "SELECT Serial FROM abaSGTINSerial WHERE Artikelnummer = 'E-100'"));
+        }
+
+        // ETI-04
+        [Fact]
+        public void DocumentEntryServiceCallPreparesTheLabelsOfThePositions()
+        {
+            EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("telrirel-seed.sql", "eti-beleg.sql");
+            var beleg = new Beleg(man, Erfassungsart.Verkauf);
+            Assert.True(beleg.Load(1));
+            var container = new DataContainer();
+            container.Fill("belnetorEtikettierungDruckjobId", 0);
+            container.Fill("belnetorEtikettierungConnId", 0);
+            var handler = new GarritixHandler();
+
+            Assert.True(handler.Entry(new GarritixContextBelegProxyContainerToBeleg(man, L.BelegBelegProxyContainerToBelegEk, beleg, container)));
+            Assert.True(handler.Entry(new GarritixContextBelegProxyServiceCall(man, L.VKBelegProxyServiceCall, beleg, "belnetorBelegerfassungEtikettendruckPrepareForm")));
+
+            var positionen = (System.Collections.Generic.List<BelegerfassungEtikettendruckPosition>)beleg.GarritixProperties.ObjectValues["belnetorEtikettendruckPositionen"];
+            Assert.Equal(new[] { 36m, 10m }, positionen.Select(p => p.Menge).ToArray());
+            // a sales document (4000) takes the delivery-note mode (17) and its report
+            Assert.All(positionen, p => Assert.Equal("Lieferetikett", p.Bericht));
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaDruckEtikettenDetails WHERE BelID = 1"));
+        }
+
+        // ETI-05
+        [Fact]
+        public void StockPostingOfAFlaggedMovementTypePrintsLabels()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var buchung = new LagerplatzBuchung(man, DateTime.Today, 2026)
+            {
+                Lagerbewegungsart = new Lagerbewegungsart(man, DateTime.Today) { Bewegungsart = "ZU" },
+                Artikelnummer = "E-100",
+                MengeLager = 3
+            };
+
+            Assert.True(new GarritixHandler().Entry(new GarritixContextLagerbuchung(man, L.WawiLagerbuchung, buchung)));
+            Assert.Contains("Report: Lageretikett", File.ReadAllText(Assert.Single(Prints(dir))));
+        }
+
+        // ETI-23
+        [Fact]
+        public void BackgroundJobPrintsThePendingLabelsOnce()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("eti-seed.sql");
+            new EtikettierungDruckEtikettenJob(man).Execute();
+
+            Assert.Equal(0, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaDruckEtiketten WHERE IstGedruckt = 0"));
+            Assert.Contains("Report: Artikeletikett", File.ReadAllText(Assert.Single(Prints(dir))));
+            new EtikettierungDruckEtikettenJob(man).Execute();
+            Assert.Single(Prints(dir));
+        }
+    }
+}
