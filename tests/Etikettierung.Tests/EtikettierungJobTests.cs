@@ -112,6 +112,48 @@ namespace Etikettierung.Tests
             Assert.Contains("Report: Lageretikett", File.ReadAllText(Assert.Single(Prints(dir))));
         }
 
+        // ETI-06
+        [Fact]
+        public void CompletionFeedbackPrintsTheLabelsOfTheStockPlaces()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("vpps10.sql", "eti-pps.sql");
+            var rueckmeldung = new Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung
+            {
+                RueckmeldungTyp = 6, BelegHandle = 1001, Artikelnummer = "P-100", Menge = 4,
+                Lagerplaetze = new LagerPositionCollection { new LagerPosition { PlatzHandle = 2, Menge = 4, MengeBasis = 4 } }
+            };
+            var bag = new Renlarex.OfficeLine.Shared.ParameterBag();
+            bag.ObjectValues["Rueckmeldung"] = rueckmeldung;
+            GarritixDefinitionManager.Clear();
+            GarritixDefinitionManager.Register(new GarritixHandler());
+
+            Assert.True(man.ExecuteGARRITIX(L.FKMeld_AfterSave, new Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag(bag)));
+            // 4 pieces, factor 1: one label a piece
+            Assert.Equal(4, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaDruckEtiketten WHERE Artikelnummer = 'P-100' AND IstGedruckt = -1"));
+            Assert.Contains("Report: FA-Fertigetikett", File.ReadAllText(Assert.Single(Prints(dir))));
+        }
+
+        // ETI-07
+        [Fact]
+        public void ProductionOrderServiceCallPreparesItsLabels()
+        {
+            EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("vpps10.sql", "eti-pps.sql");
+            var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
+            Assert.True(fa.Load(1001));
+            fa.GarritixProperties.IntegerValues["belnetorEtikettierungDruckjobId"] = 0;
+            fa.GarritixProperties.IntegerValues["belnetorEtikettierungConnId"] = 0;
+
+            Assert.True(new GarritixHandler().Entry(new Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegHandlerDataServiceCall(
+                man, L.FertigungsbelegProxyServiceCall, fa, "belnetorBelegerfassungEtikettendruckPrepareForm")));
+
+            var positionen = (System.Collections.Generic.List<BelegerfassungEtikettendruckPosition>)fa.GarritixProperties.ObjectValues["belnetorEtikettendruckPositionen"];
+            Assert.NotEmpty(positionen);
+            Assert.All(positionen, p => Assert.Equal("FA-Werkstattetikett", p.Bericht));
+            Assert.True(fa.GarritixProperties.IntegerValues["belnetorEtikettierungDruckjobId"] > 0);
+        }
+
         // ETI-23
         [Fact]
         public void BackgroundJobPrintsThePendingLabelsOnce()
