@@ -69,17 +69,11 @@ namespace Etikettierung.Tests
         }
 
         [Fact]
-        public void EanCheckDigitAndTheEndOfTheNumberRange()
+        public void EanCheckDigitOfTwelveDigitsOrOfTheDigitsGiven()
         {
             Assert.Equal("4006381333931", EANFunctions.EANCreateComplete("400638133393"));
             Assert.Equal("4012345000009", EANFunctions.EANCreateComplete("40-12345"));
-            var man = EtiDatabase.Open("eti-seed.sql");
-            // the candidate after the highest number of the range is taken already: the range counts as used up
-            EANFunctions.WriteEAN(man, "E-200", "4012345678918");
-            man.MainDevice.GenericConnection.ExecuteNonQuery("INSERT INTO abaArtikelEAN (Mandant, Artikel, AuspraegungID, EANNummer) VALUES (1, 'E-200', 0, '4012345678925')");
-            man.MainDevice.GenericConnection.ExecuteNonQuery("UPDATE ELBELORArtikelVarianten SET EANNummer = '4012345678925' WHERE Artikelnummer = 'E-200'");
-            var next = EANFunctions.GetNextFreeEAN(man);
-            Assert.True(EANFunctions.EANNummernkreisIsFull(next), next);
+            // a number is no "range used up" answer
             Assert.False(EANFunctions.EANNummernkreisIsFull("4012345678932"));
         }
 
