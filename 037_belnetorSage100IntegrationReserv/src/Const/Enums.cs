@@ -30,7 +30,11 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			/// </summary>
 			ByBelegart = -1,
 			Manuell = 0,
-			Automatisch = 1
+			Automatisch = 1,
+			// the name the capture (043) gives the mode left open
+			Undefined = ByBelegart,
+			// the reservation proxy (042): only the selected positions
+			NurSelektiertePositionen = 2
 		}
 
 		public enum ReservierungModus
@@ -54,7 +58,16 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			KeineAberUebernahmeAusRefBeleg = 2,
 			// the names the data classes use for the stock effects
 			Bestandsreduzierung = Negativ,
-			Bestandserhöhung = Positiv
+			Bestandserhöhung = Positiv,
+			// the names of the capture (043): no effect, and the effect its sorting leaves out
+			None = Keine,
+			Ignoriert = 3,
+			// the names of the reservation handlers (042) for the stored values -1, 1 and 2, and the binding (stock
+			// reducing) effect
+			NichtErfassbar = Negativ,
+			Endgueltig = Positiv,
+			Temporaer = KeineAberUebernahmeAusRefBeleg,
+			KommitWirkung = Negativ
 		}
 
         public enum SecurityApps : int
@@ -70,7 +83,28 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
         public enum ReservierungDatenherkunftBestand
         {
             Artikel = 0,
-            Versandeinheiten = 1
+            Versandeinheiten = 1,
+            // further names of the item stock
+            Lagerbestand = Artikel,
+            Lagerplatzbestand = Artikel,
+            Menge = Artikel
+        }
+
+        /// <summary>
+        /// Kind of a stock row of the reservation info; the value becomes the type of the reservation made from it
+        /// (ReservierungenInfoList.ToReservierungenList): a sales order reservation.
+        /// </summary>
+        public enum ReservierungPosTyp : short
+        {
+            Artikel = (short)Renlarex.OfficeLine.Wawi.Tools.DispositionsTyp.Kundenauftrag
+        }
+
+        /// <summary>
+        /// Feedback kinds (ELBELORPpsRueckmeldungen.Typ) the reservations look at: the material report.
+        /// </summary>
+        public static class PSRueckmeldungsTyp
+        {
+            public const short Rueckmeldung = (short)Renlarex.OfficeLine.Pps.Tool.RueckmeldungArten.Material;
         }
     }
 }

@@ -1,9 +1,13 @@
-// Stand-in for the Renlarex host: the kind of a production-order position (Renlarex.OfficeLine.Pps.Fertigungsauftrag.PositionstypBelegposition).
+// Stand-in for the Renlarex host enum Renlarex.OfficeLine.Pps.Fertigungsauftrag.PositionstypBelegposition: the kind of a
+// production-order position (BelegPosition.PositionType, from its resource type: MA material, FF external production).
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 {
     public enum PositionstypBelegposition
     {
-        Materialposition = 0,
-        Ressourceposition = 1
+        Ressource = 0,
+        ArtikelMaterial = 1,
+        Materialposition = ArtikelMaterial,
+        Fremdfertigung = 2,
+        Unterauftrag = 3
     }
 }

@@ -1,19 +1,20 @@
-// Stand-in for the Renlarex host: the GARRITIX context of a service call of the production-order form
-// (Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegHandlerDataServiceCall).
+// Stand-in for the Renlarex host type Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegHandlerDataServiceCall:
+// the GARRITIX context of a service call of the production-order entry (the call's name and the order).
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Customizing;
+using FaBelegType = Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg;
 
 namespace Renlarex.OfficeLine.Pps.RealTimeData
 {
     public class GarritixContextFertigungsbelegHandlerDataServiceCall : GarritixContextEngine
     {
-        public GarritixContextFertigungsbelegHandlerDataServiceCall(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg faBeleg, string serviceCall) : base(mandant, listId)
+        public GarritixContextFertigungsbelegHandlerDataServiceCall(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, FaBelegType faBeleg, string serviceCall) : base(mandant, listId)
         {
             FaBeleg = faBeleg;
             ServiceCall = serviceCall;
         }
 
-        public Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg FaBeleg { get; }
+        public FaBelegType FaBeleg { get; }
         public string ServiceCall { get; }
     }
 }

@@ -46,6 +46,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Langtext { get; set; }
         public string LangtextHtml { get; set; }
         public string LangtextRtf { get; set; }
+        public bool LangtextIstRichtext { get; set; }
+        /// <summary>The article's match code.</summary>
+        public string Matchcode { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
@@ -87,6 +90,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RahmenvertragPosHandleLoad { get; set; }
         public Stuecklistentyp Stuecklistentyp { get; set; }
         public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
+        /// <summary>The parts list as the position was loaded.</summary>
+        public BelegStuecklisteCollection StuecklistenLoad { get; set; } = new BelegStuecklisteCollection();
         /// <summary>Elements removed from the bill of materials since the last save.</summary>
         public BelegStuecklisteCollection StuecklisteDeleted { get; set; } = new BelegStuecklisteCollection();
         public BelegPositionDataServiceTransfer DataServiceTransfer { get; } = new BelegPositionDataServiceTransfer();
@@ -153,7 +158,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             RahmenvertragPositionsHandle = rahmenvertragHandle;
             return true;
         }
-        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
@@ -173,6 +178,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 return false;
             }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
+            Matchcode = man.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", where);
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
             return true;

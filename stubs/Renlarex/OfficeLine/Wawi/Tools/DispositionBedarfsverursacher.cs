@@ -9,6 +9,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VerkaufsBeleg = Kundenauftragposition,
         FertigungsauftragPosition = 2,
         EkBedarf = 3,
-        Einkauf = EkBedarf
+        Einkauf = EkBedarf,
+        Fertigung = FertigungsauftragPosition,
+        Bestellposition = 4
     }
 }
