@@ -28,7 +28,6 @@ using BelegPosition = Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition;
 using FaBeleg = Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg;
 using FaBelegPosition = Renlarex.OfficeLine.Pps.Fertigungsauftrag.BelegPosition;
 using ArtikelData = belnetor.Sage100.Wawi.Etikettierung.Data.ArtikelData;
-using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
 {

@@ -11,9 +11,6 @@ namespace Renlarex.Core.Tools
 
         public MandantProperties(PropertyManager manager) { _manager = manager; }
 
-        /// <summary>The company language (German).</summary>
-        public string Sprache { get; set; } = "D";
-
         public const int IdAuftragsbearbeitungSequentielleSpeicherung = 59001;
         public const int IdLagerwirtschaftAuslagerungsmethode = 59002;
         public const int IdLagerwirtschaftEinlagerungsmethode = 59003;

@@ -289,7 +289,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         Artikelnummer = Get<string>(r, "Artikelnummer"),
                         AuspraegungsHandle = Get<int>(r, "AuspraegungID"),
                         Bezeichnung1 = Get<string>(r, "Bezeichnung1"),
-                        Matchcode = Get<string>(r, "Matchcode"),
                         Langtext = Get<string>(r, "Langtext"),
                         Dimensionstext = Get(r, "Dimensionstext", string.Empty),
                         AuspraegungText = Get<string>(r, "AuspraegungText"),

@@ -132,7 +132,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         // read by the EDIFACT tools (013)
         public short Artikeltyp { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
-        public string Matchcode { get; set; }
         public string AuspraegungText { get; set; }
         public decimal SollEinzelpreis { get; set; }
         /// <summary>The currency of the position: the document's.</summary>

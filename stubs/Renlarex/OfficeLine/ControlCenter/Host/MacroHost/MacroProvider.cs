@@ -25,7 +25,7 @@ namespace Renlarex.OfficeLine.ControlCenter.Host.MacroHost
             Exception error = null;
             viewer.OnError += (s, e) => error = e.Value;
             var man = _mandant as Mandant;
-            viewer.PrintReport(man == null ? string.Empty : man.DatasetName, man?.Benutzer.Name, null, "Abf", args.ReportName,
+            viewer.PrintReport(man == null ? string.Empty : man.DatasetName, man?.Benutzer.Name, (string)null, "Abf", args.ReportName,
                                args.Parameters ?? new NamedParameters(), null);
             if (error == null && viewer.Printed) args.Sender?.MacroCommandFinished();
             else args.Sender?.RunMacroCommandFailed(new RunCommandFailedEventArgs(error ?? new InvalidOperationException("Bericht " + args.ReportName + " nicht geöffnet.")));
