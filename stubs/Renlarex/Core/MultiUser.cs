@@ -17,7 +17,9 @@ namespace Renlarex.Core.MultiUser
         NonBlocking = NoWait,
         Write = Exclusive,
         LockWait = Wait,
-        SingleUserAccess = Exclusive
+        SingleUserAccess = Exclusive,
+        /// <summary>Exclusive; a second holder fails at once.</summary>
+        ExclusiveWithoutWait = 6
     }
 
     public class Semaphore : IDisposable

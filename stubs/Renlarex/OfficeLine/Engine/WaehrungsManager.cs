@@ -21,6 +21,7 @@ namespace Renlarex.OfficeLine.Engine
         }
 
         public Waehrung GetWaehrung(string kennzeichen) => new Waehrung { Kennzeichen = string.IsNullOrEmpty(kennzeichen) ? Eigen() : kennzeichen };
+        public Waehrung WaehrungEUR => GetWaehrung("EUR");
         public Waehrung GetEigenwaehrung(int periode) => GetWaehrung(Eigen());
         public Waehrung GetEigenwaehrung() => GetWaehrung(Eigen());
         /// <summary>The company's own currency.</summary>

@@ -77,6 +77,9 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public string Schwundart { get; set; } = string.Empty;
         public decimal Schwund { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
+        /// <summary>The planned unit price of the position (its Preis) in the company currency.</summary>
+        public decimal SollEinzelpreis => Preis;
+        public string Wkz { get; set; } = "EUR";
 
         internal void LoadArbeitsgaenge(Mandant mandant)
         {

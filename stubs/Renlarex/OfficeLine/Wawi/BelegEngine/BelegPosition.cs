@@ -41,7 +41,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int BelegHandleNew => Parent?.Handle ?? 0;
         /// <summary>The position's key in the collection, the same before and after the save gives it a handle.</summary>
         public string CollectionKeyWithoutNewHandle => CollectionKey;
-        public string AuspraegungText { get; set; }
         public int HandleReferenz { get; set; }
         public string Positionsnummer { get; set; }
         public Positionstyp Positionstyp { get; set; } = Positionstyp.Artikel;
@@ -137,6 +136,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         // read by the EDIFACT tools (013)
         public short Artikeltyp { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
+        public string AuspraegungText { get; set; }
+        public decimal SollEinzelpreis { get; set; }
+        /// <summary>The currency of the position: the document's.</summary>
+        public string Wkz => Parent?.Wkz;
         public decimal Gesamteigenmasse { get; set; }
         public decimal GesamtpreisInternBrutto { get; set; }
         public decimal HandelsmengeBerechnung { get; set; }

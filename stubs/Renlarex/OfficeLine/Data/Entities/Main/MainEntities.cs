@@ -23,8 +23,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             DruckbelegeA = new EntityTable<DruckbelegeAItem>(device, "ELBELORDruckbelegeA", "Druckbeleg", "Typ");
             DruckbelegeKennzeichen = new EntityTable<DruckbelegeKennzeichenItem>(device, "ELBELORDruckbelegeKennzeichen", "Mandant", "BelID", "Typ", "Druckbeleg");
             DruckprozesseBelegarten = new EntityTable<DruckprozesseBelegartenItem>(device, "ELBELORDruckprozesseBelegarten", "Druckprozess", "Typ", "Belegkennzeichen", "Formularvariante");
-            VKBelegarten = new EntityTable<VKBelegartenItem>(device, "KHKVKBelegarten", "Kennzeichen");
-            EKBelegarten = new EntityTable<EKBelegartenItem>(device, "KHKEKBelegarten", "Kennzeichen");
+            VKBelegarten = new VKBelegartenTable(device);
+            EKBelegarten = new EKBelegartenTable(device);
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
@@ -33,6 +33,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
+            Lagerbewegungsarten = new LagerbewegungsartenTable(device);
+            ArtikelKunden = new EntityTable<ArtikelKundenItem>(device, "ELBELORArtikelKunden", "Kunde", "Artikelnummer", "Mandant", "AuspraegungID");
+            Adressenverweise = new EntityTable<AdressenverweiseItem>(device, "ELBELORAdressenVerweise", "Mandant", "Adresse", "Kategorie");
             Lagerplatzbuchungen = new EntityTable<LagerplatzbuchungenItem>(device, "ELBELORLagerplatzbuchungen", "BuchungsID", "Mandant");
             MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
             PpsFaBelege = new EntityTable<PpsFaBelegeItem>(device, "ELBELORPpsFaBelege", "BelID", "Mandant");
@@ -58,8 +61,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<DruckbelegeAItem> DruckbelegeA { get; }
         public EntityTable<DruckbelegeKennzeichenItem> DruckbelegeKennzeichen { get; }
         public EntityTable<DruckprozesseBelegartenItem> DruckprozesseBelegarten { get; }
-        public EntityTable<VKBelegartenItem> VKBelegarten { get; }
-        public EntityTable<EKBelegartenItem> EKBelegarten { get; }
+        public VKBelegartenTable VKBelegarten { get; }
+        public EKBelegartenTable EKBelegarten { get; }
         public EntityTable<KontokorrentItem> Kontokorrent { get; }
         public EntityTable<AdressenItem> Adressen { get; }
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
@@ -73,6 +76,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
+        public EntityTable<ArtikelKundenItem> ArtikelKunden { get; }
+        public LagerbewegungsartenTable Lagerbewegungsarten { get; }
+        public EntityTable<AdressenverweiseItem> Adressenverweise { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
     }
 }

@@ -27,5 +27,14 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string StatusBearbeiter { get; set; }
         public int? Druckprozess { get; set; }
         public int DruckprozessValue => Druckprozess ?? 0;
+        // 060 (labels): recipient and addresses of the document
+        public string A0Empfaenger { get; set; }
+        public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
+        public string A0Matchcode { get; set; }
+        public int? A0AdressNr { get; set; }
+        public int A0AdressNrValue => A0AdressNr ?? 0;
+        public int? A1AdressNr { get; set; }
+        public int A1AdressNrValue => A1AdressNr ?? 0;
+        public string SpracheValue => Sprache ?? string.Empty;
     }
 }
