@@ -1,5 +1,6 @@
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 
@@ -72,7 +73,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege
             belegPosition.RefreshBasismenge(true);
             // Builds the conversion text, rounded to the base-quantity decimals. Example: factor
             // 12 with base unit Stk gives "1 Karton enthält 12 Stk".
-            belegPosition.UmrechnungstextBasisHandel = $"1 {belegPosition.HandelMengeneinheit} enthält {Renlarex.Core.Tools.Mathematic.Round(belegPosition.UmrechnungsfaktorHandelME, belegPosition.MengeBasisNks)} {belegPosition.BasisMengeneinheit}";
+            belegPosition.UmrechnungstextBasisHandel = $"1 {belegPosition.HandelMengeneinheit} enthält {Renlarex.OfficeLine.Shared.Mathematic.Round(belegPosition.UmrechnungsfaktorHandelME, belegPosition.MengeBasisNks)} {belegPosition.BasisMengeneinheit}";
         }
 
         private static void SetPreisDetails(BelegPosition belegPosition, ArtikelLieferantMengeneinheitItem item)

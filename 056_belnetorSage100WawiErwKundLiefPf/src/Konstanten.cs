@@ -74,7 +74,11 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege
             /// Selects the abaTextbausteineKto assignments with their own Prio.
             /// </summary>
             Belnetor = 1,
-            WawiUndBelnetor = 2
+            WawiUndBelnetor = 2,
+            // names the GARRITIX handler (137) passes: texts taken without the selection dialog and automatic
+            // texts from the master data, both from every source
+            OhneAuswahldialog = WawiUndBelnetor,
+            Artikelstamm = WawiUndBelnetor
         }
 
         public enum TextBausteinPosition

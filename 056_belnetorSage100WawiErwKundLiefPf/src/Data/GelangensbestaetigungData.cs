@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
 {

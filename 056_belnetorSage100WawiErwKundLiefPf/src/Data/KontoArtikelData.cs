@@ -11,6 +11,7 @@ using belnetor.Sage100.Integration.Entities;
 
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Entities;
 using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Wawi.Tools;
 
 namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
 {

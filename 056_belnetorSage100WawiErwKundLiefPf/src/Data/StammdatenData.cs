@@ -19,8 +19,8 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
         {
             // Connection and transaction both come from the client's main device, so the article
             // read sees uncommitted changes of the running transaction.
-            IGenericConnection connection = mandant.MainDevice.RealConnection();
-            IGenericTransaction transaction = mandant.MainDevice.RealTransaction();
+            System.Data.IDbConnection connection = mandant.MainDevice.RealConnection();
+            System.Data.IDbTransaction transaction = mandant.MainDevice.RealTransaction();
 
             return ArtikelData.Get(connection, transaction, mandant.Id, artikelnummer, true);
         }

@@ -82,7 +82,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
         /// </summary>
         public static int CreateErfassungsId(Mandant man)
         {
-            return DapperIntegration.GetTan(man.MainDevice.RealConnection(), man.Id, "abaTmpBelegeKontoArtikel", 1, man.MainDevice.RealTransaction());
+            return belnetor.Extensions.Data.DapperIntegration.GetTan(man.MainDevice.RealConnection(), man.Id, "abaTmpBelegeKontoArtikel", 1, man.MainDevice.RealTransaction());
         }
 
         /// <summary>

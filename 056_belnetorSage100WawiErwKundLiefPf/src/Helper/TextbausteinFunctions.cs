@@ -19,6 +19,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
     using System.Text;
     using System.Data;
     using Microsoft.VisualBasic;
+    using Microsoft.VisualBasic;
 
     /// <summary>
     /// Funktionen zur Verarbeitung von Textbausteinen in einem WawiBeleg

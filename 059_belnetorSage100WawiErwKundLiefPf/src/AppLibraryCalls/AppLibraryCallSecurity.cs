@@ -41,13 +41,13 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.AppLibraryCalls
                 // The module id, name and flag identify the module. Keep them identical to the
                 // values in LicenseIsValid.
                 Integration.Security.LicenseEdit(
-                    mandant: mandant,
-                    moduleId: 42,
-                    moduleName: "Erweiterte Kunden- und Lieferanten-Pflege",
-                    moduleFlag: 3,
-                    counterHasToBeReset: false,
-                    addIfNoRecordExists: false,
-                    result: result);
+                    mandant,
+                    42,
+                    "Erweiterte Kunden- und Lieferanten-Pflege",
+                    3,
+                    false,
+                    false,
+                    result);
 
                 // Any entry in result counts as a failure, and the descriptions are joined one per
                 // line.
@@ -72,13 +72,13 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.AppLibraryCalls
             {
                 var result = new ApplicationStateInfo();
                 Integration.Security.LicValid(
-                    mandant, moduleId: 42,
-                    moduleDescription: "Erweiterte Kunden- und Lieferanten-Pflege",
-                    moduleFlag: 3,
-                    counterHasToBeReset: false,
-                    addIfNoRecordExists: false,
-                    useMaxUsersCount: false,
-                    result: result);
+                    mandant, 42,
+                    "Erweiterte Kunden- und Lieferanten-Pflege",
+                    3,
+                    false,
+                    false,
+                    false,
+                    result);
 
                 if (result.Count > 0)
                 {

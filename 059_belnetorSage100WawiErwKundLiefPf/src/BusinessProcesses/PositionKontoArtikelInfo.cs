@@ -46,7 +46,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.BusinessProcesses
                 if (prmBelegErfassungId != null)
                 {
                     int belegErfassungsId = prmBelegErfassungId.Value.ToInt32();
-                    var kontoArtikelIdListe = TmpBelegeKontoArtikelData.GetList(this.Mandant, belegErfassungsId).ToList();
+                    var kontoArtikelIdListe = TmpBelegeKontoArtikelData.GetList(this.Mandant, belegErfassungsId, null).ToList();
                     // Joins the id texts of all stored entries with ';', e.g. "3;7" and "12"
                     // become "3;7;12", which the list overload splits again.
                     var kontoArtikelIdListeText = string.Join(";", kontoArtikelIdListe.Select(p => p.KontoArtikelIdText));

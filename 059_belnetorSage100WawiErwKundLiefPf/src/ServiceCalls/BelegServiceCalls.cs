@@ -26,7 +26,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.ServiceCalls
             {
                 BasicFunctions.SetBelegKontoArtikelIdText(beleg, string.Empty);
                 var belegErfassungsId = BasicFunctions.GetBelegErfassungsId(mandant, beleg);
-                var kontoArtikelIdListe = TmpBelegeKontoArtikelData.GetList(mandant, belegErfassungsId);
+                var kontoArtikelIdListe = TmpBelegeKontoArtikelData.GetList(mandant, belegErfassungsId, null);
                 // A null list or one with no entries ends here with the text still empty.
                 if (kontoArtikelIdListe == null) return;
                 var kontoArtikelPasst = kontoArtikelIdListe.FirstOrDefault();

@@ -13,6 +13,14 @@ namespace Renlarex.Core.Tools
         public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);
 
         /// <summary>Plain text as an RTF document in the given font (Arial when null) and point size; lines become paragraphs.</summary>
+        /// <summary>RTF of an HTML text: tags dropped (a line break for br, p and div ends), entities decoded, as plain text in Arial 10.</summary>
+        public static string HtmlToRtf(string html)
+        {
+            var text = System.Text.RegularExpressions.Regex.Replace(html ?? string.Empty, @"<\s*br\s*/?>|</\s*(p|div)\s*>", "\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            text = System.Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(text, "<[^>]*>", string.Empty)).TrimEnd('\n');
+            return PlainTextToRtf(text, "Arial", 10);
+        }
+
         public static string PlainTextToRtf(string text, string fontName, int fontSize)
         {
             var body = new System.Text.StringBuilder();

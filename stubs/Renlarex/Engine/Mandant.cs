@@ -159,6 +159,7 @@ namespace Renlarex.OfficeLine.Engine
         /// modules only, so no token is active.</summary>
         public bool IsLicenseTokenActive(string token) => false;
         public WawiMethods WawiMethods => new WawiMethods(this);
+        public Renlarex.OfficeLine.Engine.AdressManagement.AdressManager AdressManager => new Renlarex.OfficeLine.Engine.AdressManagement.AdressManager(this);
         public UserDefinedFieldManager UserDefinedFieldManager => new UserDefinedFieldManager(this);
         public ApplicationStateInfo ApplicationStateInfo { get; } = new ApplicationStateInfo();
         /// <summary>The company's data set as the host names it: "database;company" (database = the SQLite file's name without extension).</summary>

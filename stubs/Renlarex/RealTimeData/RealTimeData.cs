@@ -78,6 +78,13 @@ namespace Renlarex.Shared.RealTimeData.Common
         /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
 
+        /// <summary>Removes the parameter of that name; false when there is none.</summary>
+        public bool Remove(string name)
+        {
+            var p = TryGetItem(name);
+            return p != null && Remove(p);
+        }
+
         public void SetParameter(string name, object value)
         {
             var p = TryGetItem(name);

@@ -118,7 +118,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.Macros.ErfassungK
         String warningMessage = null;
         // The helper fills warningMessage in both cases: on failure it holds the error, on success
         // it may hold warnings only.
-        bool b_result = KontoArtikelHelper.ValidateBerechtigungen(this.Mandant, i_istNeuanlage, kontoArtikelItemContainer, ref warningMessage);
+        bool b_result = KontoArtikelHelper.ValidateBerechtigungen(this.Mandant, i_istNeuanlage, kontoArtikelItemContainer, out warningMessage);
         
         // Verarbeitung der Execute-Rückmeldung
         if (!b_result)

@@ -104,7 +104,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.Macros.ErfassungK
 
                 // Validiert die Eingaben.
                 bool Valid = KontoArtikelHelper.Validate(Mandant, IsInsert, newData,
-                    ref sFehler);
+                    out sFehler);
 
                 // Validate uses sFehler for both outcomes. On false it holds the errors, and on
                 // true any text in it is only a warning.
@@ -126,7 +126,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.Macros.ErfassungK
                     if (Valid)
                     {
                         if (!KontoArtikelHelper.ValidateDuplicate(Mandant, IsInsert, newData,
-                        ref sWarnung))
+                        out sWarnung))
                         {
                             // Appends on a new line, with no leading blank line when there was no
                             // earlier warning.

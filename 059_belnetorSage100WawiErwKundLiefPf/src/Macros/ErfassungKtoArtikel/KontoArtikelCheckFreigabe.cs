@@ -1,6 +1,7 @@
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Data;
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Entities;
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper;
+using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Properties;
 using System;
 using Renlarex.OfficeLine.ControlCenter.Shared;

@@ -1,5 +1,6 @@
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Data;
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper;
+using belnetor.Sage100.Integration.Logging;
 using System;
 using Renlarex.OfficeLine.ControlCenter.Shared;
 using Renlarex.OfficeLine.Engine;

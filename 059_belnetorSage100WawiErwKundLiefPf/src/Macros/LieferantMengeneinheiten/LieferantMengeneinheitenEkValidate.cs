@@ -27,7 +27,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.Macros.LieferantM
                 var lieferant = ConversionHelper.ToString(parameters.TryGetItem("_Lieferant").Value);
                 var artikelnummer = ConversionHelper.ToString(parameters.TryGetItem("_Artikelnummer").Value);
                 var auspraegungId = ConversionHelper.ToInt32(parameters.TryGetItem("_AuspraegungID").Value);
-                var artikelLieferantMengeneinheitEkEntries = ArtikelLieferantMengeneinheitData.Get(this.Mandant, lieferant, artikelnummer, auspraegungId);
+                var artikelLieferantMengeneinheitEkEntries = ArtikelLieferantMengeneinheitData.Get(this.Mandant, lieferant, artikelnummer, auspraegungId, true);
                 if (artikelLieferantMengeneinheitEkEntries == null || artikelLieferantMengeneinheitEkEntries.Any() == false)
                     parameters.SetParameter("_DataMengeneinheitModus", 0);
                 else if (artikelLieferantMengeneinheitEkEntries.Exists(p => p.IstStandard))

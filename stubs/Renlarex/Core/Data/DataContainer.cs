@@ -35,6 +35,8 @@ namespace Renlarex.Core.Data
         public DataContainerState State { get; set; }
 
         public bool ContainsField(string name) => _fields.ContainsKey(name);
+        /// <summary>The names of the container's fields.</summary>
+        public IEnumerable<string> FieldNames => _fields.Keys;
 
         /// <summary>The field value as <typeparamref name="T"/>; default when the field is missing or null (booleans: nonzero is true).</summary>
         public T GetValue<T>(string name)

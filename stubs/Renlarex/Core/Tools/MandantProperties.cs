@@ -70,6 +70,10 @@ namespace Renlarex.Core.Tools
 
         public bool GetBoolean(int id) => GetBoolean(id, false);
 
+        /// <summary>Language of the company's texts (property 59020; "D" when none is stored).</summary>
+        public const int IdSprache = 59020;
+        public string Sprache => ConversionHelper.ToString(_manager.GetValue(IdSprache) ?? "D");
+
         public short GetInt16(int id) => Get(id, 0);
 
         public int GetInt32(int id)

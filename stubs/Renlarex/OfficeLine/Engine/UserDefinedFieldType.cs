@@ -24,6 +24,7 @@ namespace Renlarex.OfficeLine.Engine
         NumberWithoutDecimals = Number,
         Decimal = Price,
         NumberWithDecimals = Price,
-        Date = Dates
+        Date = Dates,
+        Datum = Dates
     }
 }

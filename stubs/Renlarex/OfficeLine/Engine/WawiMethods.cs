@@ -19,6 +19,8 @@ namespace Renlarex.OfficeLine.Engine
 
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
 
+        public string GetArtikelVariantenText(int auspraegungId) => GetArtikelVariantenText(auspraegungId, default(ArtikelVariantenTextType), null);
+
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)
         {

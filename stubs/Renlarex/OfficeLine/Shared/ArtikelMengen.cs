@@ -25,6 +25,13 @@ namespace Renlarex.OfficeLine.Shared
         /// faktorHandel, packaging unit = trade unit ÷ faktorVerpackung (factors of 0 count as 1); each rounded to its decimals
         /// with <paramref name="rundungsart"/> (below 0: commercial).
         /// </summary>
+        /// <summary>As below for a position's quantity kind: base, packaging, or else the trade unit.</summary>
+        public static ArtikelMengenProEinheit Calculate(Renlarex.OfficeLine.Data.Entities.ArtikelMengenart mengenart, decimal menge, short nksBasis, decimal faktorHandel, short nksHandel,
+                                                      decimal faktorVerpackung, short nksVerpackung, short rundungsart)
+            => Calculate(mengenart == Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Basismengenart ? MengenArt.Basismenge
+                         : mengenart == Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Verpackungsmengenart ? MengenArt.Verpackungsmenge : MengenArt.Handelsmenge,
+                         menge, nksBasis, faktorHandel, nksHandel, faktorVerpackung, nksVerpackung, rundungsart);
+
         public static ArtikelMengenProEinheit Calculate(MengenArt mengenArt, decimal menge, short nksBasis, decimal faktorHandel, short nksHandel,
                                                       decimal faktorVerpackung, short nksVerpackung, short rundungsart)
         {

@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         Handelsmengenart = 1,
         Verpackungsmengenart = 2,
         Lagermengenart = 3,
+        // the supplier's order unit set as trade unit of a purchase position (056)
+        Kommunikation = 4,
         // names the EDIFACT tools (013) use
         ArtikelmengeExtern = -1,
         ArtikelmengeBasismengeneinheit = Basismengenart,

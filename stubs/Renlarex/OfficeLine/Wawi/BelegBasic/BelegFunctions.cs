@@ -8,6 +8,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
 {
     public static class BelegFunctions
     {
+        /// <summary>The text as an HTML document (line breaks as br); a text that already is one stays as it is.</summary>
+        public static string AddHtmlTagToString(string text)
+        {
+            if (string.IsNullOrEmpty(text) || text.TrimStart().StartsWith("<html", System.StringComparison.OrdinalIgnoreCase)) return text;
+            return "<html><body>" + System.Net.WebUtility.HtmlEncode(text).Replace("\r\n", "\n").Replace("\n", "<br>") + "</body></html>";
+        }
+
         public static bool DeletePelriroBeleg(Mandant man, Erfassungsart erfassungsart, int belId, int fibuHandle, int wareneinsatz, int warenbestand,
             int verrechneteAnzahlung, int verrechneteAnzahlungOhneLeistung, int varOhneLeistungFremdwaehrung, bool silent)
         {

@@ -627,6 +627,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int EKRechnungsAdressNummer { get; set; }
         public string EKRechnungsersteller { get; set; } = string.Empty;
         public string KopftextRtf { get; set; } = string.Empty;
+        public bool KopftextIstRichtext { get; set; }
+        public bool FusstextIstRichtext { get; set; }
         public string FusstextRtf { get; set; } = string.Empty;
         public short InventurJahr { get; set; }
         public decimal Zwischensumme => Positionen.Sum(p => p.Gesamtpreis);

@@ -24,6 +24,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool RahmenvertragMoeglich { get; set; }
         public string RahmenvertragFehler { get; set; } = string.Empty;
         public bool ZeigeRAVAuswahl { get; set; }
+        // quantities in trade and packaging unit shown by the client (056)
+        public decimal MengeHandel { get; set; }
+        public decimal MengeVerpackung { get; set; }
     }
 
     public class BelegPosition
@@ -321,5 +324,25 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short GetOriginalSteuercode() => SteuercodeOld != 0 ? SteuercodeOld : Steuercode;
         /// <summary>The tax code of a parts-list position: the stand-in keeps the position's own.</summary>
         public void SetOriginalSteuercodeStueckliste(BelegStuecklisteCollection stueckliste) { }
+        // purchase reference data and unit text of the supplier order unit (056)
+        public bool HatLieferantenzuordnung { get; set; }
+        public string EKBestellnummer { get; set; } = string.Empty;
+        public string EKReferenzbezeichnung1 { get; set; } = string.Empty;
+        public string EKReferenzbezeichnung2 { get; set; } = string.Empty;
+        public string UmrechnungstextBasisHandel { get; set; } = string.Empty;
+        /// <summary>Display text of the position's variant (ELBELORVariantenAnzeigeTexte); empty without one.</summary>
+        public string AuspraegungText => AuspraegungsHandle > 0 && Parent?.Mandant != null ? Parent.Mandant.WawiMethods.GetArtikelVariantenText(AuspraegungsHandle) : string.Empty;
+        /// <summary>Match code of the position's article (ELBELORArtikel).</summary>
+        public string Matchcode => Parent?.Mandant == null || string.IsNullOrEmpty(Artikelnummer) ? string.Empty
+            : Parent.Mandant.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", "Mandant = " + Parent.Mandant.Id + " AND Artikelnummer = '" + Artikelnummer.Replace("'", "''") + "'");
+        /// <summary>Changes the kind of the position; a position that is no longer an article keeps only its texts.</summary>
+        public void ChangePositionstyp(Positionstyp positionstyp)
+        {
+            Positionstyp = positionstyp;
+            if (positionstyp == Positionstyp.Artikel) return;
+            Artikelnummer = null;
+            AuspraegungsHandle = 0;
+            Menge = MengeBasis = Einzelpreis = Gesamtpreis = 0m;
+        }
     }
 }

@@ -12,6 +12,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegPosition ItemByIndex(int index) => this[index];
         /// <summary>Adds the position keeping its handle.</summary>
         public void AddWithoutNewHandle(BelegPosition position) => Add(position);
+        /// <summary>Inserts the position at <paramref name="index"/> keeping its handle (at the end when the index is past it).</summary>
+        public void InsertWithoutNewHandle(BelegPosition position, int index, bool vorher) => Insert(System.Math.Min(System.Math.Max(index, 0), Count), position);
         public void Remove(int index) => RemoveAt(index);
         /// <summary>Adds the position and returns it.</summary>
         public new BelegPosition Add(BelegPosition position) { base.Add(position); return position; }

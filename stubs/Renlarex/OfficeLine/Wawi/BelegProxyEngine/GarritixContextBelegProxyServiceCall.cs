@@ -16,5 +16,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
 
         public Beleg Beleg { get; }
         public string ServiceCall { get; }
+        /// <summary>The parameters the client passed with the service call.</summary>
+        public Renlarex.Shared.RealTimeData.Common.NamedParameters NamedParameters { get; set; } = new Renlarex.Shared.RealTimeData.Common.NamedParameters();
     }
 }

@@ -27,5 +27,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Wareneingangsbeleg = Einkauf,
         Lieferschein = Verkauf,
         InternerLieferschein = Verkauf,
+        // account-article rules (056): supplier documents are purchase, customer documents sales documents
+        Lieferantenbeleg = Einkauf,
+        Kundenbeleg = Verkauf,
     }
 }

@@ -37,6 +37,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the reservations (037): delivered article, free article, resource of a production order
         Lieferartikel = Artikel,
         Frei = 22,
-        Ressource = 23
+        Ressource = 23,
+        // names of the account-article rules (056)
+        Textposition = Textinformation,
+        Belegposition_Text = Textinformation
     }
 }

@@ -9,5 +9,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short Mandant { get; set; }
         public string Name1 { get; set; }
         public string Sprache { get; set; }
+        public string Anrede { get; set; }
+        public string Name2 { get; set; }
+        public string LieferZusatz { get; set; }
+        public string LieferStrasse { get; set; }
+        public string LieferPLZ { get; set; }
+        public string LieferOrt { get; set; }
+        public string LieferLand { get; set; }
     }
 }

@@ -6,6 +6,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Artikelnummer { get; set; }
         public short Mandant { get; set; }
         public string Matchcode { get; set; }
+        public string MatchcodeValue => Matchcode ?? string.Empty;
         public string Artikelgruppe { get; set; }
         public string Hauptartikelgruppe { get; set; }
         public string Vaterartikelgruppe { get; set; }

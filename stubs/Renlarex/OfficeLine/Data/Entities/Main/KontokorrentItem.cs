@@ -14,5 +14,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string EUUStID { get; set; }
         public short? Erloescode { get; set; }
         public string WKz { get; set; }
+        public string Matchcode { get; set; }
+        public string Gruppe { get; set; }
+        public string GruppeValue => Gruppe ?? string.Empty;
+        public int AdresseValue => Adresse ?? 0;
     }
 }
