@@ -2756,3 +2756,25 @@ ALTER TABLE ELBELORVKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
+-- 099 100 (Steuerfälle, extended tax cases): country of the invoice recipient, taxation of the document, tax code of a
+-- position; user fields shipping origin and "tax codes chosen on the form"
+ALTER TABLE ELBELORVKBelege ADD A2Land varchar(3) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A2Land varchar(3) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Besteuerung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Besteuerung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Steuercode smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Steuercode smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Abgangsort varchar(50) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_Abgangsort varchar(50) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_IstSteuercodeByOL smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_IstSteuercodeByOL smallint NULL
+GO

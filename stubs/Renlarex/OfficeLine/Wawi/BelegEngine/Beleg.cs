@@ -266,6 +266,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
+                // countries of the addresses, taxation and footer text, where the table has them
+                A0Land = Get(r, "A0Land", string.Empty);
+                A1Land = Get(r, "A1Land", string.Empty);
+                A2Land = Get(r, "A2Land", string.Empty);
+                Besteuerung = Get<short>(r, "Besteuerung");
+                Fusstext = Get(r, "Fusstext", string.Empty);
                 for (int i = 0; i < r.FieldCount; i++)
                     if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
                         UserProperty[r.GetName(i)] = r.IsDBNull(i) ? null : r.GetValue(i);
@@ -296,7 +302,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         VorgangspositionsHandle = Get<int>(r, "VorPosID"),
                         HandleReferenz = Get<int>(r, "ReferenzBelPosID"),
                         Liefertermin = Get(r, "Liefertermin", DateTime.MinValue),
-                        IstErledigt = Get<short>(r, "IstErledigt") != 0
+                        IstErledigt = Get<short>(r, "IstErledigt") != 0,
+                        Steuercode = Get<short>(r, "Steuercode")
                     };
                     for (int i = 0; i < r.FieldCount; i++)
                         if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
@@ -375,6 +382,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                     "Belegkennzeichen", Belegart?.Kennzeichen, "Belegnummer", Belegnummer, "Belegdatum", Belegdatum, "Belegjahr", Belegjahr, "Periode", Periode,
                     "A0Empfaenger", A0Konto, "VorID", VorgangsHandle, "ReferenzBelID", HandleReferenzbeleg, "Bearbeiter", Bearbeiter,
                     "Liefertermin", Liefertermin == DateTime.MinValue ? (object)null : Liefertermin, "Bruttobetrag", Bruttobetrag, "FibuHandle", FibuHandle, "WKz", Wkz, "SaveStatus", (short)2);
+                // the taxation, where the table has it
+                if (Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(dev.GenericConnection, Table).Contains("Besteuerung"))
+                    Upsert(Table, new object[] { "Mandant", Mandant.Id, "BelID", Handle }, "Besteuerung", Besteuerung);
                 if (VorgangsHandle != 0)
                 {
                     Command("DELETE FROM " + Table + "Vorgaenge WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
@@ -393,6 +403,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         "Liefertermin", p.Liefertermin == DateTime.MinValue ? (object)null : p.Liefertermin, "IstErledigt", (short)(p.IstErledigt ? -1 : 0) };
                     // the user-defined fields of the position that the table has as columns
                     foreach (var f in p.UserProperties.Where(f => columns.Contains(f.Name))) { values.Add(f.Name); values.Add(f.Value); }
+                    if (columns.Contains("Steuercode")) { values.Add("Steuercode"); values.Add(p.Steuercode); }
                     Upsert(PositionTable, new object[] { "Mandant", Mandant.Id, "BelPosID", p.Handle }, values.ToArray());
                 }
                 Positionen.DeleteCollection.Clear();

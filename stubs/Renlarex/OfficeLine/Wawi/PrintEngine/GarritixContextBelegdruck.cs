@@ -23,5 +23,7 @@ namespace Renlarex.OfficeLine.Wawi.PrintEngine
         public DateTime InfodruckDatum { get; set; }
         public int CurrentTableItemIndex { get; set; }
         public bool IstPrepareInfoDruck { get; set; }
+        /// <summary>The document is printed in a translation (another language than the company's).</summary>
+        public bool IstUebersetzung { get; set; }
     }
 }
