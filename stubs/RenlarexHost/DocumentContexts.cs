@@ -154,6 +154,66 @@ namespace RenlarexHost
                 case L.PelriroUebergabeVk:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
+                // extended tax cases (099) and customer/supplier maintenance (137): save and check, transform, article set,
+                // print areas, sales order to purchase document (QuellBelID=<sales order>), proxy container and position events
+                case L.BelegSpeichernVor:
+                case L.BelegPruefenVor:
+                case L.BelegVorDemSpeichern:
+                case L.AenderungVonBuchungsdatum:
+                    return new GarritixContextBelegBeforeSave(man, id, beleg);
+                case L.BelegTransformNach:
+                case L.BelegTransformNachPKorr:
+                case L.BelegTransform:
+                case L.BelegManuelleTransformation:
+                    return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var q3) ? int.Parse(q3, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg);
+                case L.BelegProxyNachVkTransform:
+                case L.BelegProxyNachVkTransformPKorr:
+                    var ref1 = new Beleg(man, beleg.Erfassungsart);
+                    return new GarritixContextBelegProxyAfterTransform(beleg, beleg.HandleReferenzbeleg, ref1.Load(beleg.HandleReferenzbeleg) ? ref1 : null);
+                case L.BelegPositionSetArtikelPost:
+                case L.BelegPositionSetArtikelPostPKorr:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.BelegdruckPositionKopf:
+                case L.BelegdruckSummenfooter:
+                    return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
+                    {
+                        ConnectionID = args.TryGetValue("ConnectionID", out var cid2) ? int.Parse(cid2, CultureInfo.InvariantCulture) : 1,
+                        InfodruckDatum = DateTime.Today
+                    };
+                case L.VKAuftrag2EK:
+                    var auftrag = new Beleg(man, Erfassungsart.Verkauf);
+                    return new Renlarex.OfficeLine.Wawi.Utilities.GarritixContextAfterVK2EKTransform(man, id, beleg,
+                        args.TryGetValue("QuellBelID", out var q4) && auftrag.Load(int.Parse(q4, CultureInfo.InvariantCulture)) ? auftrag : null);
+                case L.BelegProxyNachContainer:
+                case L.BelegProxyNachContainerPKorr:
+                case L.DataContainerToBeleg:
+                case L.DataContainerToBelegCheckOnly:
+                    return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
+                case L.BelegProxyVorContainer:
+                case L.BelegProxyVorContainerPKorr:
+                case L.BelegToDataContainer:
+                case L.BelegToDataContainerCheckOnly:
+                    PrintContainer = container;
+                    return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
+                case L.BelegPositionToDataContainer:
+                    PrintContainer = container;
+                    return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
+                case L.DataContainerToBelegPosition:
+                    return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                case L.BelegProxyBeforeSave:
+                case L.BelegProxyBeforeSaveUndClose:
+                    return new GarritixContextBelegProxyBeforeSave(man, id, beleg);
+                case L.BelegPositionProxyAddArtikelposition:
+                case L.BelegPositionProxyAddArtikelpositionCheckOnly:
+                    return new GarritixContextBelegPositionProxyAddArtikelposition(man, id, pos);
+                case L.BelegPositionProxyChangeArtikelposition:
+                case L.BelegPositionProxyChangeArtikelpositionCheckOnly:
+                    // Aenderung=<what changed> (Positionsaenderung, default the unit)
+                    return new GarritixContextBelegPositionProxyChangeArtikelposition(man, id, pos,
+                        args.TryGetValue("Aenderung", out var ae) ? (Positionsaenderung)Enum.Parse(typeof(Positionsaenderung), ae) : Positionsaenderung.ArtikelpositionMengeneinheit);
+                case L.BelegProxyServiceCall:
+                case L.BelegProxyServiceCallCheckOnly:
+                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -2778,3 +2778,8 @@ ALTER TABLE ELBELORVKBelege ADD USER_IstSteuercodeByOL smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD USER_IstSteuercodeByOL smallint NULL
 GO
+-- 056 059 137 (ErwKundLiefPflege): document types whose documents are checked against the account-article rules
+ALTER TABLE ELBELORVKBelegarten ADD USER_KundenLiefArtikelPruefen smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_KundenLiefArtikelPruefen smallint NULL
+GO
