@@ -1,0 +1,123 @@
+using System.Linq;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.ErwKundLiefPflege.GARRITIX;
+using belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.AppLibraryCalls;
+using belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.BusinessProcesses;
+using belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.Macros.ErfassungKtoArtikel;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Renlarex.Shared.RealTimeData.Common;
+using Xunit;
+using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
+
+namespace Wawi3.Tests
+{
+    public class ErwKundLiefPflegeJobTests
+    {
+        private static readonly string[] Plugins = { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.GARRITIX.dll" };
+
+        // EKL-01: customer D100 may not buy A-100 (mode 1): the check before the save vetoes the order confirmation and
+        // records the rule (ID 1) for the first offending position; the purchase order, with no supplier rule, passes.
+        [Fact]
+        public void BelegVorDemSpeichern_BlockedArticleVetoesSave()
+        {
+            var file = Wawi3Database.NewFile("ekl.sql");
+            Wawi3Database.Run(file, Plugins, "garritix", "BelegVorDemSpeichern", "BelID=1");
+            Wawi3Database.Run(file, Plugins, "garritix", "BelegVorDemSpeichern", "BelID=1", "Erfassungsart=EK");
+            using (var man = Wawi3Database.Open(file))
+            {
+                var rows = man.MainDevice.Query<(int Erfassungsart, string Positionsnummer, string KontoArtikelIdText)>(
+                    "select Erfassungsart, Positionsnummer, KontoArtikelIdText from abaTmpBelegeKontoArtikel").ToList();
+                Assert.Equal(new[] { (4000, "1", "1") }, rows);
+
+                var handler = new GarritixHandler();
+                var auftrag = new Beleg(man, Erfassungsart.Verkauf);
+                auftrag.Load(1);
+                var ctx = new GarritixContextBelegBeforeSave(man, L.BelegVorDemSpeichern, auftrag);
+                Assert.False(handler.Entry(ctx));
+                Assert.True(ctx.DoNotSave);
+                Assert.Contains("A-100", auftrag.Errors.GetDescriptionSummary());
+            }
+        }
+
+        // EKL-02: rule entry checks: an account outside the given account group is refused with the message, its own
+        // group passes.
+        [Fact]
+        public void KontoArtikelValidateKonto_AccountGroup()
+        {
+            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            {
+                man.MainDevice.Execute("update ELBELORKontokorrent set Gruppe = 'EU' where Kto = 'D100'");
+                string Check(string gruppe)
+                {
+                    new KontoArtikelValidateKonto().Run(man, new NamedParameters { new NamedParameter("KtoArt", "D"), new NamedParameter("Kto", "D100"), new NamedParameter("KtoGruppe", gruppe) }, out var cancel, out var meldung);
+                    return cancel ? meldung : null;
+                }
+                Assert.Equal("Konto D100 nicht in Kontogruppe INLAND", Check("INLAND"));
+                Assert.Null(Check("eu"));
+            }
+        }
+
+        // EKL-03: the rule information of a capture lists the rules that apply to an account and article.
+        [Fact]
+        public void PositionKontoArtikelInfo_ListsRules()
+        {
+            var file = Wawi3Database.NewFile("ekl.sql");
+            var output = new System.IO.StringWriter();
+            var stdout = System.Console.Out;
+            System.Console.SetOut(output);
+            try { Assert.Equal(0, Wawi3Database.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.dll" }, "process", "PositionKontoArtikelInfo")); }
+            finally { System.Console.SetOut(stdout); }
+            Assert.Contains("process PositionKontoArtikelInfo: 1 row(s)", output.ToString());
+            Assert.Contains("Kto=D100, KtoMatchcode=Kunde Berger", output.ToString());
+        }
+
+        // EKL-06: the service call sets the supplier's order unit on the selected purchase position: unit, reference
+        // data, price and base quantity from abaArtikelLieferantMengeneinheiten; the same unit again, or one the supplier
+        // does not have, leaves the position as it is.
+        [Fact]
+        public void ServiceCall_SetsSupplierOrderUnit()
+        {
+            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            {
+                var bestellung = new Beleg(man, Erfassungsart.Einkauf);
+                bestellung.Load(1);
+                var pos = bestellung.Positionen[0];
+                pos.Bag.ShortValues["IsSelected"] = -1;
+                void Call(string einheit)
+                {
+                    pos.GARRITIXProperties.StringValues["BelnetorArtikelLieferantMengeneinheit"] = einheit;
+                    var ctx = new GarritixContextBelegProxyServiceCall(man, L.BelegProxyServiceCall, bestellung, "abaSetArtikelLieferantMengeneinheit");
+                    new GarritixHandler().Entry(ctx);
+                    Assert.Equal(0, ctx.Errors.Count);
+                }
+                Call("PAL");
+                Assert.Equal("Stk", pos.Mengeneinheit);
+                Call("KAR");
+                Assert.Equal(("KAR", 48m, 576m, 5.40m, "M-8-KAR", true), (pos.Mengeneinheit, pos.Menge, pos.MengeBasis, pos.Einzelpreis, pos.EKBestellnummer, pos.HatLieferantenzuordnung));
+                Assert.Equal("1 KAR enthält 12 Stk", pos.UmrechnungstextBasisHandel);
+                pos.Menge = 2;
+                Call("kar");
+                Assert.Equal(2m, pos.Menge);
+            }
+        }
+
+        // EKL-08: the licence of app 42: the check answers true (029's LicValid as written), the edit is refused by the
+        // licence library.
+        [Fact]
+        public void Licence_CheckAnswersEditRefused()
+        {
+            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            {
+                Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseIsValid"));
+                Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseEdit"));
+                var errors = new ApplicationStateInfo();
+                belnetor.Sage100.Integration.Security.GetLicense(man, 42, "Erweiterte Kunden- und Lieferanten-Pflege", 3, false, false, true, errors);
+                Assert.NotEqual(0, errors.Count);
+            }
+        }
+    }
+}
