@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using belnetor.ErwKundLiefPflege.ErwPreiserfassung;
 using belnetor.Sage100.Integration.Data;
-using abaEnum;
+using static belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung.abaEnum;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Engine;
