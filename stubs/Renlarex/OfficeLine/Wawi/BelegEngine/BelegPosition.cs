@@ -335,9 +335,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string UmrechnungstextBasisHandel { get; set; } = string.Empty;
         /// <summary>Display text of the position's variant (ELBELORVariantenAnzeigeTexte); empty without one.</summary>
         public string AuspraegungText => AuspraegungsHandle > 0 && Parent?.Mandant != null ? Parent.Mandant.WawiMethods.GetArtikelVariantenText(AuspraegungsHandle) : string.Empty;
-        /// <summary>Match code of the position's article (ELBELORArtikel).</summary>
-        public string Matchcode => Parent?.Mandant == null || string.IsNullOrEmpty(Artikelnummer) ? string.Empty
-            : Parent.Mandant.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", "Mandant = " + Parent.Mandant.Id + " AND Artikelnummer = '" + Artikelnummer.Replace("'", "''") + "'");
         /// <summary>Changes the kind of the position; a position that is no longer an article keeps only its texts.</summary>
         public void ChangePositionstyp(Positionstyp positionstyp)
         {
