@@ -2801,3 +2801,14 @@ ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
 GO
+-- 056 137 (ErwKundLiefPflege): the ERP's text blocks (class 1: document texts) and the document types they are printed for
+ALTER TABLE ELBELORTextbausteine ADD Mandant smallint NULL
+GO
+CREATE TABLE ELBELORTextbausteineBelegarten (
+    Mandant smallint NOT NULL,
+    Textbaustein varchar(50) NOT NULL,
+    Belegart varchar(10) NOT NULL,
+    Art smallint NULL,
+    PRIMARY KEY (Mandant, Textbaustein, Belegart)
+)
+GO

@@ -31,6 +31,7 @@ namespace SqlServerStandIn
         private static readonly Regex Dbts = new Regex(@"@@DBTS\b", Opt);
         private static readonly Regex ConvertCall = new Regex(@"\bCONVERT\s*\(", Opt);
         private static readonly Regex CastCall = new Regex(@"\bCAST\s*\(", Opt);
+        private static readonly Regex MaxTextType = new Regex(@"^\s*n?varchar\s*\(\s*max\s*\)\s*$", Opt);
         private static readonly Regex DecimalType = new Regex(@"^\s*(?:DECIMAL|NUMERIC|FLOAT|REAL|MONEY|SMALLMONEY)\b", Opt);
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
@@ -289,6 +290,13 @@ namespace SqlServerStandIn
                 {
                     // SQL Server divides decimals exactly; SQLite's NUMERIC keeps 100 an integer (100 / 30 = 3)
                     code = code.Substring(0, m.Index) + "CAST(" + inner.Substring(0, asPos) + "AS REAL)" + code.Substring(end + 1);
+                    from = m.Index + 5;
+                    continue;
+                }
+                if (asPos >= 0 && MaxTextType.IsMatch(inner.Substring(asPos + 2)))
+                {
+                    // (n)varchar(max): SQLite's text type
+                    code = code.Substring(0, m.Index) + "CAST(" + inner.Substring(0, asPos) + "AS TEXT)" + code.Substring(end + 1);
                     from = m.Index + 5;
                     continue;
                 }

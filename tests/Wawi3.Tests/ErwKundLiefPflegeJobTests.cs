@@ -75,6 +75,25 @@ namespace Wawi3.Tests
             Assert.Contains("Kto=D100, KtoMatchcode=Kunde Berger", output.ToString());
         }
 
+        // EKL-04: the automatic texts of a document take the account's text block (abaTextbausteineKto, footer) for
+        // customer D100; the purchase order of supplier K200, who has none, stays without footer text.
+        [Fact]
+        public void AutomatischeTexte_AccountTextBlockInFooter()
+        {
+            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            {
+                var handler = new GarritixHandler();
+                var auftrag = new Beleg(man, Erfassungsart.Verkauf);
+                auftrag.Load(1);
+                Assert.True(handler.Entry(new GarritixContextBeleg(man, L.BelegErfassungstexteAutomatischVonStammdatenHolen, auftrag)));
+                Assert.Equal("Lieferung frei Haus an [A0Konto]", auftrag.Fusstext);
+                var bestellung = new Beleg(man, Erfassungsart.Einkauf);
+                bestellung.Load(1);
+                Assert.True(handler.Entry(new GarritixContextBeleg(man, L.BelegErfassungstexteAutomatischVonStammdatenHolen, bestellung)));
+                Assert.Equal(string.Empty, bestellung.Fusstext);
+            }
+        }
+
         // EKL-06: the service call sets the supplier's order unit on the selected purchase position: unit, reference
         // data, price and base quantity from abaArtikelLieferantMengeneinheiten; the same unit again, or one the supplier
         // does not have, leaves the position as it is.

@@ -15,3 +15,8 @@ GO
 INSERT INTO abaArtikelLieferantMengeneinheiten (Mandant, Lieferant, Artikelnummer, AuspraegungID, Einkaufsmengeneinheit, Bestellnummer, Bezeichnung1, DezimalstellenEK, UmrechnungsfaktorEK, PreiseinheitEK, Einzelpreis, IstStandard)
 VALUES (1, 'K200', 'A-100', 0, 'KAR', 'M-8-KAR', 'Schraube M8 Karton', 0, 12, 1, 5.40, 0)
 GO
+-- account text blocks: a footer text (Art 2) for customer D100 on every document type
+INSERT INTO ELBELORTextbausteine (Mandant, Textbaustein, Sprache, Klasse, [Text]) VALUES (1, 'LIEFERHINWEIS', 'D', 1, 'Lieferung frei Haus an [A0Konto]')
+GO
+INSERT INTO abaTextbausteineKto (Mandant, Textbaustein, Kto, Belegkennzeichen, Gruppe, Art, Prio) VALUES (1, 'LIEFERHINWEIS', 'D100', '*', '*', 2, 1)
+GO
