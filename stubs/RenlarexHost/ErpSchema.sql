@@ -2841,6 +2841,33 @@ ALTER TABLE ELBELORVKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD LagerbewegungsartPositiv varchar(20) NULL
 GO
+-- 099 100 (Steuerfälle, extended tax cases): country of the invoice recipient, taxation of the document, tax code of a
+-- position; user fields shipping origin and "tax codes chosen on the form"
+ALTER TABLE ELBELORVKBelege ADD A2Land varchar(3) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A2Land varchar(3) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Besteuerung smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD Besteuerung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Steuercode smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Steuercode smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_Abgangsort varchar(50) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_Abgangsort varchar(50) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD USER_IstSteuercodeByOL smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_IstSteuercodeByOL smallint NULL
+GO
+-- 056 059 137 (ErwKundLiefPflege): document types whose documents are checked against the account-article rules
+ALTER TABLE ELBELORVKBelegarten ADD USER_KundenLiefArtikelPruefen smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_KundenLiefArtikelPruefen smallint NULL
+GO
 -- 037/043 (reservations): the user fields of document types (reservation effect, mode, capture mode) and of
 -- warehouses (reservable for sales / production)
 ALTER TABLE ELBELORVKBelegarten ADD USER_ReservierungWirkung smallint NULL
@@ -2858,6 +2885,7 @@ GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
+GO
 -- 050/161 (batch costs): the batch's key "article::variant::batch" the batch-cost statements join on
 ALTER TABLE ELBELORChargen ADD abaArtikelCharge varchar(255) NULL
 GO
@@ -2865,15 +2893,11 @@ ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
 GO
--- 104/105/008 belnetor.Sage100.Wawi.VerpackVerordnung: the batches of document positions under their ELBELOR names, internal position total
+-- 104/105/008 belnetor.Sage100.Wawi.VerpackVerordnung: the batches of document positions under their ELBELOR names (the internal position total: see 050/161)
 GO
 CREATE VIEW ELBELORVKBelegePositionenChargen AS SELECT * FROM KHKVKBelegePositionenChargen
 GO
 CREATE VIEW ELBELOREKBelegePositionenChargen AS SELECT * FROM KHKEKBelegePositionenChargen
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
 GO
 -- 060/061/028 Etikettierung (labels): the label report/printer per user and mode, the gross-price flag of accounts,
 -- customer article numbers and texts, the demand originator of a production order, the language of an address,
@@ -2930,5 +2954,16 @@ CREATE TABLE ELBELORVKBelegePositionenLager (
     MengeBasis decimal(21,8) NULL,
     LagerbuchungID int NULL,
     PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
+GO
+-- 056 137 (ErwKundLiefPflege): the ERP's text blocks (class 1: document texts) and the document types they are printed for
+ALTER TABLE ELBELORTextbausteine ADD Mandant smallint NULL
+GO
+CREATE TABLE ELBELORTextbausteineBelegarten (
+    Mandant smallint NOT NULL,
+    Textbaustein varchar(50) NOT NULL,
+    Belegart varchar(10) NOT NULL,
+    Art smallint NULL,
+    PRIMARY KEY (Mandant, Textbaustein, Belegart)
 )
 GO

@@ -80,6 +80,13 @@ namespace Renlarex.Shared.RealTimeData.Common
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
         public NamedParameter FromName(string name) => TryGetItem(name);
 
+        /// <summary>Removes the parameter of that name; false when there is none.</summary>
+        public bool Remove(string name)
+        {
+            var p = TryGetItem(name);
+            return p != null && Remove(p);
+        }
+
         public void SetParameter(string name, object value)
         {
             var p = TryGetItem(name);

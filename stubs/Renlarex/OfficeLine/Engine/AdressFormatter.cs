@@ -1,7 +1,9 @@
 // Stand-in for the Renlarex host: the address formatter (AdressManager.AdressFormatter). It lays an address out as
 // the host's German layout does: name lines, street or PO box, postcode and town, the country last when given.
+using System;
 using System.Collections.Generic;
 using System.Linq;
+using Renlarex.OfficeLine.Data.Entities.Main;
 
 namespace Renlarex.OfficeLine.Engine
 {
@@ -14,6 +16,16 @@ namespace Renlarex.OfficeLine.Engine
             var parts = new List<string> { anrede, name1, name2, name3, zusatz, strasse, ((plz ?? "") + " " + (ort ?? "")).Trim() };
             if (mitLand) parts.Add(land);
             return string.Join("\r\n", parts.Where(p => !string.IsNullOrWhiteSpace(p)));
+        }
+
+        /// <summary>An address row of ELBELORAdressen (Name1, Name2, addition, street, postcode and town, the country when
+        /// <paramref name="mitLand"/>), one line each.</summary>
+        public string Format(short formatType, AdressenItem adresse, bool mitLand)
+        {
+            if (adresse == null) return string.Empty;
+            var ort = string.Join(" ", new[] { adresse.LieferPLZ, adresse.LieferOrt }.Where(s => !string.IsNullOrWhiteSpace(s)));
+            var lines = new[] { adresse.Name1, adresse.Name2, adresse.LieferZusatz, adresse.LieferStrasse, ort, mitLand ? adresse.LieferLand : null };
+            return string.Join(Environment.NewLine, lines.Where(s => !string.IsNullOrWhiteSpace(s)));
         }
     }
 }

@@ -24,6 +24,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool RahmenvertragMoeglich { get; set; }
         public string RahmenvertragFehler { get; set; } = string.Empty;
         public bool ZeigeRAVAuswahl { get; set; }
+        // quantities in trade and packaging unit shown by the client (056)
+        public decimal MengeHandel { get; set; }
+        public decimal MengeVerpackung { get; set; }
     }
 
     public class BelegPosition
@@ -136,7 +139,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         // read by the EDIFACT tools (013)
         public short Artikeltyp { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
-        public string AuspraegungText { get; set; }
         public decimal SollEinzelpreis { get; set; }
         /// <summary>The currency of the position: the document's.</summary>
         public string Wkz => Parent?.Wkz;
@@ -334,5 +336,28 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short GetOriginalSteuercode() => SteuercodeOld != 0 ? SteuercodeOld : Steuercode;
         /// <summary>The tax code of a parts-list position: the stand-in keeps the position's own.</summary>
         public void SetOriginalSteuercodeStueckliste(BelegStuecklisteCollection stueckliste) { }
+        // purchase reference data and unit text of the supplier order unit (056)
+        public bool HatLieferantenzuordnung { get; set; }
+        public string EKBestellnummer { get; set; } = string.Empty;
+        public string EKReferenzbezeichnung1 { get; set; } = string.Empty;
+        public string EKReferenzbezeichnung2 { get; set; } = string.Empty;
+        public string UmrechnungstextBasisHandel { get; set; } = string.Empty;
+        /// <summary>Display text of the position's variant (ELBELORVariantenAnzeigeTexte); empty without one.</summary>
+        private string _auspraegungText;
+        /// <summary>The variant's text: as loaded with the document, else the article variant's text.</summary>
+        public string AuspraegungText
+        {
+            get => _auspraegungText ?? (AuspraegungsHandle > 0 && Parent?.Mandant != null ? Parent.Mandant.WawiMethods.GetArtikelVariantenText(AuspraegungsHandle) : string.Empty);
+            set => _auspraegungText = value;
+        }
+        /// <summary>Changes the kind of the position; a position that is no longer an article keeps only its texts.</summary>
+        public void ChangePositionstyp(Positionstyp positionstyp)
+        {
+            Positionstyp = positionstyp;
+            if (positionstyp == Positionstyp.Artikel) return;
+            Artikelnummer = null;
+            AuspraegungsHandle = 0;
+            Menge = MengeBasis = Einzelpreis = Gesamtpreis = 0m;
+        }
     }
 }

@@ -27,6 +27,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Wareneingangsbeleg = Einkauf,
         Lieferschein = Verkauf,
         InternerLieferschein = Verkauf,
+        // account-article rules (056): supplier documents are purchase, customer documents sales documents
+        Lieferantenbeleg = Einkauf,
+        Kundenbeleg = Verkauf,
         // the sales captures the reservations (043) name
         Auftrag = Verkauf,
         Angebot = Verkauf,

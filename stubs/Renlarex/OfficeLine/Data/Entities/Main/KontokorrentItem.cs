@@ -17,5 +17,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int AdresseValue => Adresse.GetValueOrDefault();
         /// <summary>Prices of the account are gross prices (ERP flag -1/0).</summary>
         public bool Preiskennzeichen { get; set; }
+        public string Matchcode { get; set; }
+        public string Gruppe { get; set; }
+        public string GruppeValue => Gruppe ?? string.Empty;
     }
 }
