@@ -198,7 +198,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                     //Drucken der Original-Exemplare muss als erstes erfolgen
                     if (druckbeleg.ErwDruckDataConfig.AnzahlOriginale > 0)
                     {
-                        DmsHelperAbfBeleg dmsHelper = new DmsHelperAbfBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
+                        DmsHelperTelrirelBeleg dmsHelper = new DmsHelperTelrirelBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
                         dmsHelper.PrepareDruckProcessForPdfExport(druckbeleg.DruckProzess);
                         PrintBeleg(druckbeleg, druckbeleg.ErwDruckDataConfig.AnzahlOriginale, false);
                         dmsHelper.BelegToArchiv(druckbeleg.DruckProzess);
@@ -231,7 +231,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                     if (druckbeleg.Semaphore == null) continue;
                     if (!String.IsNullOrWhiteSpace(druckbeleg.FehlerText)) continue;
                     if (!Directory.Exists(druckbeleg.ErwDruckDataConfig.ExportPfad)) Directory.CreateDirectory(druckbeleg.ErwDruckDataConfig.ExportPfad);
-                    DmsHelperAbfBeleg dmsHelper = new DmsHelperAbfBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
+                    DmsHelperTelrirelBeleg dmsHelper = new DmsHelperTelrirelBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
                     dmsHelper.PrepareDruckProcessForPdfExport(druckbeleg.DruckProzess);
                     _printEngine.ExportProzess(_man, druckbeleg.DruckProzess, druckbeleg.Benutzer, druckbeleg.ErwDruckDataConfig.ExportPfad, druckbeleg.DateinameFormatted, druckbeleg.ErwDruckDataConfig.ExportDateiformat, druckbeleg.NamedParameters);
                     dmsHelper.BelegToArchiv(druckbeleg.DruckProzess);
@@ -259,7 +259,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                 {
                     if (druckbeleg.Semaphore == null) continue;
                     if (!String.IsNullOrWhiteSpace(druckbeleg.FehlerText)) continue;
-                    DmsHelperAbfBeleg dmsHelper = new DmsHelperAbfBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
+                    DmsHelperTelrirelBeleg dmsHelper = new DmsHelperTelrirelBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
                     dmsHelper.PrepareDruckProcessForPdfExport(druckbeleg.DruckProzess);
                     SendBeleg(druckbeleg);
                     dmsHelper.BelegToArchiv(druckbeleg.DruckProzess);

@@ -6,6 +6,7 @@ using belnetor.Shared.Data;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System.Linq;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.ErwDruck
 {

@@ -75,7 +75,7 @@ namespace SqlServerStandIn
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = SysObjects.Replace(code, "(SELECT name, type FROM sqlite_master)");
-            code = InfoSchemaColumns.Replace(code, "(SELECT m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
+            code = InfoSchemaColumns.Replace(code, "(SELECT 'main' AS TABLE_CATALOG, m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
             code = LeftRightCall.Replace(code, m => "TSQL_" + m.Groups[1].Value.ToUpperInvariant() + "(");
             code = FormatCall.Replace(code, "TSQL_FORMAT(");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");

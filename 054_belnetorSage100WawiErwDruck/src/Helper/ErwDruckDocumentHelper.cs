@@ -6,6 +6,7 @@ using System.Linq;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Print;
 using belnetor.Shared.Data;
+using ArtikelItem = Renlarex.OfficeLine.Data.Entities.Main.ArtikelItem;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Data.Entities.Main;

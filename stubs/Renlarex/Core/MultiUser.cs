@@ -18,7 +18,8 @@ namespace Renlarex.Core.MultiUser
         LockWait = Wait,
         SingleUserAccess = Exclusive,
         /// <summary>Exclusive; a second holder fails at once.</summary>
-        ExclusiveWithoutWait = 6
+        ExclusiveWithoutWait = 6,
+        WriteExclusive = Exclusive
     }
 
     public class Semaphore : IDisposable

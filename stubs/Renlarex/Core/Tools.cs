@@ -8,6 +8,15 @@ namespace Renlarex.Core.Tools
     {
         public static bool IsNullValue(object value) => value == null || value is DBNull;
 
+        /// <summary>The text of an HTML fragment: line breaks for br/p/div, tags dropped, entities decoded.</summary>
+        public static string HtmlToPlainText(string html)
+        {
+            if (string.IsNullOrEmpty(html)) return string.Empty;
+            var text = System.Text.RegularExpressions.Regex.Replace(html, @"<\s*(br|/p|/div)\s*/?>", "\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            text = System.Text.RegularExpressions.Regex.Replace(text, "<[^>]*>", string.Empty);
+            return System.Net.WebUtility.HtmlDecode(text).Trim();
+        }
+
         private static bool IsEmpty(object value) => IsNullValue(value) || (value is string s && s.Trim().Length == 0);
 
         public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);

@@ -97,6 +97,10 @@ namespace Renlarex.OfficeLine.Engine
         public GenericDevice MainDevice { get; }
         public GenericDevice GlobalDevice => MainDevice;
         public MultiUserServiceMain MultiUserServiceMain { get; }
+        /// <summary>The ERP's module licences of the company (none here: no option is licensed).</summary>
+        public MandantLicense License { get; } = new MandantLicense();
+        /// <summary>The name of the company database (its catalog; for the SQLite file of the stand-in "main").</summary>
+        public string ConnectionName() => MainDevice.ConnectionAdoNet.RealConnection.Database;
         public bool IsDisposed { get; private set; }
 
         public virtual void Dispose()

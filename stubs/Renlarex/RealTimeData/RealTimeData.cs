@@ -76,6 +76,7 @@ namespace Renlarex.Shared.RealTimeData.Common
     public class NamedParameters : List<NamedParameter>
     {
         /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
+        public bool Remove(string name) => RemoveAll(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase)) > 0;
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
 
         public void SetParameter(string name, object value)

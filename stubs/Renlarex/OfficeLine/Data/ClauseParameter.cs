@@ -7,5 +7,8 @@ namespace Renlarex.OfficeLine.Data
         public string FieldName { get; set; }
         public ClauseParameterComparisonType ComparisonType { get; set; }
         public object Value { get; set; }
+
+        public ClauseParameter() { }
+        public ClauseParameter(string fieldName, object value) { FieldName = fieldName; Value = value; }
     }
 }

@@ -15,5 +15,10 @@ namespace Renlarex.OfficeLine.Engine
             if (mitLand) parts.Add(land);
             return string.Join("\r\n", parts.Where(p => !string.IsNullOrWhiteSpace(p)));
         }
+
+        /// <summary>The delivery address of an address record, with its country when one is set.</summary>
+        public string Format(Renlarex.OfficeLine.Data.Entities.Main.AdressenItem adresse) =>
+            Format(0, adresse.Anrede, adresse.Name1, adresse.Name2, null, adresse.LieferZusatz, adresse.LieferStrasse, adresse.LieferLand,
+                   adresse.LieferPLZ, adresse.LieferOrt, !string.IsNullOrWhiteSpace(adresse.LieferLand));
     }
 }

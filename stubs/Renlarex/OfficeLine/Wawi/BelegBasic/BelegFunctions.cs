@@ -1,6 +1,7 @@
 // Stand-in for the Renlarex host: document functions (Renlarex.OfficeLine.Wawi.BelegBasic.BelegFunctions). Deleting the
 // accounting (FiBu) side of a document removes its open items (the KHKOPHauptsatz/KHKOPNebensatz rows whose TAN is one of the FiBu handles)
-// and the document's FiBu handle.
+// and the document's FiBu handle. AnsprechpartnerTyp reads the contact-assignment kind of a document type (column
+// Ansprechpartnerzuordnung of KHKVKBelegarten/KHKEKBelegarten; none set = standard contact).
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 
@@ -33,6 +34,18 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
                 cmd.ExecuteNonQuery();
             }
             return true;
+        }
+
+        public static Ansprechpartnerzuordnung AnsprechpartnerTyp(Mandant man, Erfassungsart erfassungsart, string kennzeichen)
+        {
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "SELECT Ansprechpartnerzuordnung FROM " + (erfassungsart == Erfassungsart.Verkauf ? "KHKVKBelegarten" : "KHKEKBelegarten") + " WHERE Kennzeichen = @k";
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "k", kennzeichen);
+                var value = cmd.ExecuteScalar();
+                return value == null || value is System.DBNull ? Ansprechpartnerzuordnung.Standardansprechpartner : (Ansprechpartnerzuordnung)System.Convert.ToInt32(value);
+            }
         }
     }
 }

@@ -10,6 +10,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         /// <summary>Sign of the document type in the revenue statistics (1, -1 for credit notes, 0 none).</summary>
         public short StatistikUmsatzWirkung { get; set; }
         public string Bezeichnung { get; set; }
+        public string BezeichnungReport { get; set; }
+        public bool Initialbeleg { get; set; }
         public string Nummernkreis { get; set; }
         public bool FibuUebergabe { get; set; }
         public short VKProjekt { get; set; }

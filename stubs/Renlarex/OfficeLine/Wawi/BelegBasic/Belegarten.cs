@@ -97,5 +97,19 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
             }
             return string.Join(",", list);
         }
+
+        /// <summary>Codes of the document types matching the filter (a WHERE clause over the type table).</summary>
+        public static List<string> BelegartenList(Mandant man, Erfassungsart erfassungsart, string filter, bool mitLeerzeile, bool mitBezeichnung, string sortierung)
+        {
+            var list = new List<string>();
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "SELECT Kennzeichen FROM " + Table(erfassungsart) + (string.IsNullOrWhiteSpace(filter) ? "" : " WHERE " + filter) + " ORDER BY Kennzeichen";
+                using (var r = cmd.ExecuteReader())
+                    while (r.Read()) list.Add(r.GetString(0));
+            }
+            return list;
+        }
     }
 }

@@ -65,8 +65,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Projektnummer { get; set; }
     }
 
-    public class Beleg
+    public class Beleg : System.IDisposable
     {
+        /// <summary>Releases the document (nothing is held open here).</summary>
+        public void Dispose() { }
+
         public Beleg(Mandant mandant, Erfassungsart erfassungsart) : this(mandant, erfassungsart, false) { }
         public Beleg(Mandant mandant, Erfassungsart erfassungsart, bool mitDataService)
         {
@@ -116,6 +119,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Wkz { get; set; } = "EUR";
         public decimal Fremdwaehrungskurs { get; set; } = 1m;
         public DateTime Liefertermin { get; set; }
+        public DateTime StatusDatum { get; set; }
         public int Lieferwoche { get; set; }
         public short Lieferinfo { get; set; }
         public decimal Bruttobetrag { get; set; }
@@ -260,6 +264,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 HandleReferenzbeleg = Get<int>(r, "ReferenzBelID");
                 Bearbeiter = Get<string>(r, "Bearbeiter");
                 Liefertermin = Get(r, "Liefertermin", DateTime.MinValue);
+                StatusDatum = Get(r, "StatusDatum", DateTime.MinValue);
                 Bruttobetrag = Get<decimal>(r, "Bruttobetrag");
                 FibuHandle = Get<int>(r, "FibuHandle");
                 VKIstInteressent = Get<short>(r, "Interessent") != 0;

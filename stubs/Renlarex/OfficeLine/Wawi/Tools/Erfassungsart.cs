@@ -27,5 +27,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Wareneingangsbeleg = Einkauf,
         Lieferschein = Verkauf,
         InternerLieferschein = Verkauf,
+        // extended print (054): sales documents and orders are sales captures; the banking documents are a capture of their own
+        VKBeleg = Verkauf,
+        Auftrag = Verkauf,
+        BANOpShDokumente = 4400,
     }
 }

@@ -17,5 +17,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string LieferPLZValue => LieferPLZ ?? string.Empty;
         public string LieferOrt { get; set; }
         public string LieferOrtValue => LieferOrt ?? string.Empty;
+        public string Matchcode { get; set; }
+        public string Anrede { get; set; }
+        public string Name2 { get; set; }
+        public string LieferLand { get; set; }
+        public string LieferZusatz { get; set; }
+        public string EMail { get; set; }
+        public string EMailValue => EMail ?? string.Empty;
     }
 }

@@ -42,5 +42,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Verkaufsmengeneinheit { get; set; }
         public string VerpackungseinheitVK { get; set; }
         public int? PlatzID { get; set; }
+        public string MatchcodeValue => Matchcode ?? string.Empty;
     }
 }

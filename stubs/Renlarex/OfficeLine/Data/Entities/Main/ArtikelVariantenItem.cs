@@ -13,5 +13,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short? HatZubehoer { get; set; }
         public short HatZubehoerValue => HatZubehoer ?? 0;
         public string EANNummer { get; set; }
+        public string EANNummerValue => EANNummer ?? string.Empty;
     }
 }

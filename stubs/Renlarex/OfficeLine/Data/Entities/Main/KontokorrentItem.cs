@@ -17,5 +17,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int AdresseValue => Adresse.GetValueOrDefault();
         /// <summary>Prices of the account are gross prices (ERP flag -1/0).</summary>
         public bool Preiskennzeichen { get; set; }
+        public string Matchcode { get; set; }
+        public string KtoArt { get; set; }
+        public string KtoArtValue => KtoArt ?? string.Empty;
+        public string Gruppe { get; set; }
+        public string GruppeValue => Gruppe ?? string.Empty;
+        public string Rechnungskreis { get; set; }
+        public string RechnungskreisValue => Rechnungskreis;
     }
 }

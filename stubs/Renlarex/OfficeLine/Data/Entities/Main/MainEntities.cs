@@ -37,6 +37,15 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
             PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
             PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
+            VKBelegePositionen = new VKBelegePositionenRepository(device);
+            EKBelegePositionen = new EKBelegePositionenRepository(device);
+            VKBelegePositionenChargen = new VKBelegePositionenChargenRepository(device);
+            Ansprechpartner = new EntityTable<AnsprechpartnerItem>(device, "ELBELORAnsprechpartner", "Nummer", "Mandant");
+            AnsprechpartnerZuordnung = new EntityTable<AnsprechpartnerZuordnungItem>(device, "ELBELORAnsprechpartnerZuordnung", "Adresse", "Typ", "Mandant");
+            AdressenBelegartenKommunikation = new EntityTable<AdressenBelegartenKommunikationItem>(device, "ELBELORAdressenBelegartenKommunikation", "Adresse", "TypBelegart", "Mandant");
+            AdressenBelegartenEMailZuordnung = new EntityTable<AdressenBelegartenEMailZuordnungItem>(device, "ELBELORAdressenBelegartenEMailZuordnung", "Mandant", "ID");
+            Gruppen = new GruppenTable(device);
+            EmailTexte = new EntityTable<EmailTexteItem>(device, "ELBELOREmailTexte", "Benutzer", "Sprache", "Belegart", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
@@ -68,5 +77,14 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<ArtikelKundenItem> ArtikelKunden { get; }
         public LagerbewegungsartenTable Lagerbewegungsarten { get; }
         public EntityTable<AdressenverweiseItem> Adressenverweise { get; }
+        public VKBelegePositionenRepository VKBelegePositionen { get; }
+        public EKBelegePositionenRepository EKBelegePositionen { get; }
+        public VKBelegePositionenChargenRepository VKBelegePositionenChargen { get; }
+        public EntityTable<AnsprechpartnerItem> Ansprechpartner { get; }
+        public EntityTable<AnsprechpartnerZuordnungItem> AnsprechpartnerZuordnung { get; }
+        public EntityTable<AdressenBelegartenKommunikationItem> AdressenBelegartenKommunikation { get; }
+        public EntityTable<AdressenBelegartenEMailZuordnungItem> AdressenBelegartenEMailZuordnung { get; }
+        public EntityTable<EmailTexteItem> EmailTexte { get; }
+        public GruppenTable Gruppen { get; }
     }
 }

@@ -6,5 +6,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Kennzeichen { get; set; }
         /// <summary>Stock effect of the document type: negative withdraws, 0 none, positive adds.</summary>
         public short LagerbuchungWirkung { get; set; }
+        public short GleichgewichtsstatistikValue { get; set; }
+        public bool Lagerbuchung { get; set; }
+        public bool MitFibuUebergabe { get; set; }
     }
 }

@@ -15,5 +15,11 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int A0AdressNrValue { get; set; }
         public int A1AdressNrValue { get; set; }
         public string SpracheValue { get; set; }
+        public string BearbeiterValue { get; set; }
+        public int A0AnsprechpartnerIDValue { get; set; }
+        public int A1AnsprechpartnerIDValue { get; set; }
+        public int RechnungAnsprechpartnerIDValue { get; set; }
+        public string RechnungsempfaengerValue { get; set; }
+        public System.DateTime StatusDatumValue { get; set; }
     }
 }
