@@ -20,7 +20,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
             var sql = "select dp.DruckprozessTAN from ELBELORDruckprozesseDruckbelege2 dp with (nolock) " +
                       " inner join ELBELORDruckbelegeKennzeichen dbk with (nolock) on dbk.DruckbelegTAN = dp.TAN " +
                       "where dbk.Mandant = @Mandant and BelID = @belId and Typ = @erfassungsart";
-            return mandant.MainDevice.QueryFirstOrDefault<int>(sql, new { mandant.Id, belId, erfassungsart });
+            return mandant.MainDevice.QueryFirstOrDefault<int>(sql, new { Mandant = mandant.Id, belId, erfassungsart });
         }
 
         /// <summary>
@@ -33,7 +33,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
             var sql = "select BelId, @erfassungsart as Erfassungsart, Formularvariante, Belegkennzeichen, Bearbeiter " +
                       "from " + tableView + " db with (nolock) " +
                       "where db.Mandant = @Mandant";
-            return mandant.MainDevice.Query<DruckAbfBeleg>(sql, new { mandant.Id, erfassungsart = (short)erfassungsart }, true);
+            return mandant.MainDevice.Query<DruckAbfBeleg>(sql, new { Mandant = mandant.Id, erfassungsart = (short)erfassungsart }, true);
         }
     }
 }

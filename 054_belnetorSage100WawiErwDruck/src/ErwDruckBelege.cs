@@ -86,7 +86,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       " end " +
                       "OR BelegStatusDatum is null) " +
                       "order by FehlerText asc";
-            return mandant.MainDevice.Query<ErwDruckBelege>(sql, new { mandant.Id }, true);
+            return mandant.MainDevice.Query<ErwDruckBelege>(sql, new { Mandant = mandant.Id }, true);
         }
 
         public static IEnumerable<ErwDruckBelege> GetDruckBelege(Mandant mandant)
@@ -99,7 +99,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       " end " +
                       "OR BelegStatusDatum is null) " +
                       "order by FehlerText asc";
-            return mandant.MainDevice.Query<ErwDruckBelege>(sql, new { mandant.Id }, true);
+            return mandant.MainDevice.Query<ErwDruckBelege>(sql, new { Mandant = mandant.Id }, true);
         }
 
         public static IEnumerable<ErwDruckBelege> GetEmailBelege(Mandant mandant)
@@ -112,7 +112,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       " end " +
                       "OR BelegStatusDatum is null) " +
                       "order by FehlerText asc";
-            return mandant.MainDevice.Query<ErwDruckBelege>(sql, new { mandant.Id }, true);
+            return mandant.MainDevice.Query<ErwDruckBelege>(sql, new { Mandant = mandant.Id }, true);
         }
 
         public static ErwDruckBelege Get(Mandant mandant, int belId, Erfassungsart erfassungsart, int grundlagenId)
@@ -120,13 +120,13 @@ namespace belnetor.Sage100.Wawi.ErwDruck
            // Finds an open row for the same document and rule, one still waiting for print or
            // export. The e-mail state is not checked.
            var sql = "select top 20 * from abaErwDrucksteuerungBelege with (nolock) where Mandant = @Mandant and BelID = @belId and Erfassungsart = @erfassungsart and GrundlagenId = @grundlagenId and (isnull(IstGedruckt, 0) = 0 or isnull(IstExportiert, 0) = 0)";
-            return mandant.MainDevice.QueryFirstOrDefault<ErwDruckBelege>(sql, new { mandant.Id, belId, erfassungsart = (short)erfassungsart, grundlagenId });
+            return mandant.MainDevice.QueryFirstOrDefault<ErwDruckBelege>(sql, new { Mandant = mandant.Id, belId, erfassungsart = (short)erfassungsart, grundlagenId });
         }
 
         public static ErwDruckBelege Get(Mandant mandant, int druckbelegId)
         {
             var sql = "select top 1 * from abaErwDrucksteuerungBelege with (nolock) where Mandant = @Mandant and ID = @druckbelegId";
-            return mandant.MainDevice.QueryFirstOrDefault<ErwDruckBelege>(sql, new { mandant.Id, druckbelegId});
+            return mandant.MainDevice.QueryFirstOrDefault<ErwDruckBelege>(sql, new { Mandant = mandant.Id, druckbelegId});
         }
 
         public static void Insert(Mandant mandant, ErwDruckBelege item)

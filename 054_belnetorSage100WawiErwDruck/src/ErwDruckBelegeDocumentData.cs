@@ -46,9 +46,9 @@ namespace belnetor.Sage100.Wawi.ErwDruck
             else
                 sql += " ORDER BY s.Datum ASC, s.ID ASC";
 
-            // The anonymous members Id, belId and belPosId are bound to @Mandant, @BelID and
-            // @BelPosID by the QueryString helper. Renaming them may break that binding.
-            return mandant.MainDevice.QueryString(sql, new { mandant.Id, belId, belPosId }, true);
+            // The anonymous members Mandant, belId and belPosId are bound to @Mandant, @BelID and
+            // @BelPosID by name. Renaming them may break that binding.
+            return mandant.MainDevice.QueryString(sql, new { Mandant = mandant.Id, belId, belPosId }, true);
         }
 
         /// <summary>
@@ -79,7 +79,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
             else
                 sql += " ORDER BY s.Datum ASC";
 
-            return mandant.MainDevice.QueryString(sql, new { mandant.Id, belId }, true);
+            return mandant.MainDevice.QueryString(sql, new { Mandant = mandant.Id, belId }, true);
         }
 
         /// <summary>
@@ -109,7 +109,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
             else
                 sql += " ORDER BY s.Datum ASC, s.ID ASC";
 
-            return mandant.MainDevice.QueryString(sql, new { mandant.Id, belId, belPosId, charge }, true);
+            return mandant.MainDevice.QueryString(sql, new { Mandant = mandant.Id, belId, belPosId, charge }, true);
         }
     }
 }

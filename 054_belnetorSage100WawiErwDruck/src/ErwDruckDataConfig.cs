@@ -256,7 +256,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
 
             // The parameter members must line up with the SQL placeholders by name, so renaming
             // one silently changes the binding.
-            IEnumerable<ErwDruckDataConfig> results = mandant.MainDevice.Query<ErwDruckDataConfig>(sql, new { mandant.Id, beleg.Belegkennzeichen, beleg.Erfassungsart, beleg.KtoGruppe, beleg.Kto, beleg.Versandart, beleg.KtoRechnungsempfaenger, rechnungsempfaenger }, true);
+            IEnumerable<ErwDruckDataConfig> results = mandant.MainDevice.Query<ErwDruckDataConfig>(sql, new { Mandant = mandant.Id, kennzeichen = beleg.Belegkennzeichen, beleg.Erfassungsart, beleg.KtoGruppe, beleg.Kto, beleg.Versandart, beleg.KtoRechnungsempfaenger, Rechnungskreis = rechnungsempfaenger }, true);
 
             //Regeldetails zuordnen
             results.ForEach(p => p.DocumentConfig = ErwDruckDataConfigData.GetDocumentsConfig(mandant, p.ID));
@@ -275,7 +275,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       "and ID = @grundlagenId ";
 
             // An unknown ID gives null, and the next line then throws a NullReferenceException.
-            var result = mandant.MainDevice.QueryFirstOrDefault<ErwDruckDataConfig>(sql, new { mandant.Id, grundlagenId});
+            var result = mandant.MainDevice.QueryFirstOrDefault<ErwDruckDataConfig>(sql, new { Mandant = mandant.Id, grundlagenId});
 
             //Regeldetails zuordnen
             result.DocumentConfig = ErwDruckDataConfigData.GetDocumentsConfig(mandant, grundlagenId);
@@ -308,7 +308,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       "where Mandant = @Mandant " +
                       "and GrundlagenID = @grundlagenId ";
 
-            var result = mandant.MainDevice.Query<ErwDruckDataDocumentConfig>(sql, new { mandant.Id, grundlagenId }, true);
+            var result = mandant.MainDevice.Query<ErwDruckDataDocumentConfig>(sql, new { Mandant = mandant.Id, grundlagenId }, true);
             return result;
         }
 
@@ -318,7 +318,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       "where Mandant = @Mandant " +
                       "and GrundlagenID = @grundlagenId ";
 
-            var result = mandant.MainDevice.Query<ErwDruckDataUserConfig>(sql, new { mandant.Id, grundlagenId }, true);
+            var result = mandant.MainDevice.Query<ErwDruckDataUserConfig>(sql, new { Mandant = mandant.Id, grundlagenId }, true);
             return result;
         }
     }

@@ -2782,3 +2782,122 @@ ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettBericht varchar(255) NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
 GO
+-- 054/055 belnetor.Sage100.Wawi.ErwDruck: contact persons and their assignment per document kind, e-mail settings per address
+-- and document kind, e-mail texts, document-type flags, the document's language/editor/contacts/status date, account
+-- invoice circle, mail settings (USysSetup) and the print-position text table
+CREATE TABLE ELBELORAnsprechpartner (
+    Nummer int NOT NULL,
+    Mandant smallint NOT NULL,
+    Adresse int NULL,
+    Anrede varchar(255) NULL,
+    Vorname varchar(255) NULL,
+    Nachname varchar(255) NULL,
+    Briefanrede varchar(255) NULL,
+    EMail varchar(255) NULL,
+    PRIMARY KEY (Mandant, Nummer)
+)
+GO
+CREATE VIEW KHKAnsprechpartner AS SELECT * FROM ELBELORAnsprechpartner
+GO
+CREATE TABLE ELBELORAnsprechpartnerZuordnung (
+    Adresse int NOT NULL,
+    Typ int NOT NULL,
+    Mandant smallint NOT NULL,
+    Ansprechpartner int NULL,
+    PRIMARY KEY (Mandant, Adresse, Typ)
+)
+GO
+CREATE TABLE ELBELORAdressenBelegartenKommunikation (
+    Adresse int NOT NULL,
+    TypBelegart int NOT NULL,
+    Mandant smallint NOT NULL,
+    StandardEMailAn smallint NULL,
+    StandardEMailCc smallint NULL,
+    StandardEMailBcc smallint NULL,
+    EMailAn varchar(255) NULL,
+    EMailCc varchar(255) NULL,
+    EMailBcc varchar(255) NULL,
+    PRIMARY KEY (Mandant, Adresse, TypBelegart)
+)
+GO
+CREATE TABLE ELBELORAdressenBelegartenEMailZuordnung (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Adresse int NULL,
+    TypBelegart int NULL,
+    Ansprechpartner int NULL,
+    EMailAn smallint NULL,
+    EMailCc smallint NULL,
+    EMailBcc smallint NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELOREmailTexte (
+    Benutzer varchar(255) NOT NULL,
+    Sprache varchar(255) NOT NULL,
+    Belegart int NOT NULL,
+    Mandant smallint NOT NULL,
+    EMailBetreff varchar(255) NULL,
+    EMailAnsprache varchar(255) NULL,
+    EMailText varchar(max) NULL,
+    EMailTextHTML varchar(max) NULL,
+    EMailSignatur varchar(max) NULL,
+    EMailSignaturHTML varchar(max) NULL,
+    EMailAn varchar(255) NULL,
+    EMailCc varchar(255) NULL,
+    EMailBcc varchar(255) NULL,
+    PRIMARY KEY (Mandant, Benutzer, Sprache, Belegart)
+)
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Ansprechpartnerzuordnung int NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Gleichgewichtsstatistik smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD MitFibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD BezeichnungReport varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Initialbeleg smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Ansprechpartnerzuordnung int NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Gleichgewichtsstatistik smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD MitFibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD BezeichnungReport varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Initialbeleg smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Sprache varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD StatusDatum datetime NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A1AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RechnungAnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rechnungsempfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD Rechnungskreis varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_EmailBetreff varchar(255) NULL
+GO
+CREATE TABLE tELBELORPrintPositionText (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    [Text] varchar(max) NULL
+)
+GO
+ALTER TABLE ELBELOREKBelege ADD Sprache varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD StatusDatum datetime NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A1AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RechnungAnsprechpartnerID int NULL
+GO

@@ -23,6 +23,8 @@ namespace SqlServerStandIn
             c.CreateFunction("CHARINDEX", (object f, object a) => IsNull(f) || IsNull(a) ? null : (object)(long)(Convert.ToString(a, CultureInfo.InvariantCulture).IndexOf(Convert.ToString(f, CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase) + 1), true);
             c.CreateFunction("REVERSE", (object a) => IsNull(a) ? null : (object)new string(Convert.ToString(a, CultureInfo.InvariantCulture).Reverse().ToArray()), true);
             c.CreateFunction("DATEADD", (string part, long n, object date) => IsNull(date) ? null : Format(DateAdd(part, n, ToDate(date))), true);
+            // value + n as T-SQL does it: a datetime moves by n days, a number adds n
+            c.CreateFunction("TSQL_ADD", (object a, long n) => IsNull(a) ? null : AddNumber(a, n), true);
             c.CreateFunction("DATEDIFF", (string part, object a, object b) => IsNull(a) || IsNull(b) ? null : (object)DateDiff(part, ToDate(a), ToDate(b)), true);
             c.CreateFunction("DATEPART", (string part, object a) => IsNull(a) ? null : (object)DatePart(part, ToDate(a)), true);
             c.CreateFunction("TSQL_CONVERT", (string type, object value, object style) => ConvertValue(type, value, style), true);
@@ -162,6 +164,14 @@ namespace SqlServerStandIn
         }
 
         private static bool IsNull(object o) => o == null || o is DBNull;
+
+        private static object AddNumber(object a, long n)
+        {
+            if (a is string t && t.Length >= 10 && t[4] == '-' && t[7] == '-' && DateTime.TryParse(t, CultureInfo.InvariantCulture, DateTimeStyles.None, out var d))
+                return Format(d.AddDays(n));
+            if (a is long l) return l + n;
+            return Convert.ToDouble(a, CultureInfo.InvariantCulture) + n;
+        }
 
         internal static object ToSqlite(object value)
         {
