@@ -57,6 +57,11 @@ INSERT INTO abaKonditionArtikel (Mandant, KonditionID, Artikelnummer) VALUES (1,
 GO
 DELETE FROM abaKondVKBelPos WHERE Mandant = 1
 GO
+-- the conditions stored on line 48011 of invoice 4801 (KOND-07 prints them): 2 % of 240.00 = 4.80 and the 3 % bonus
+INSERT INTO abaKondVKBelPos (Mandant, BelId, BelPosID, KonditionID, Ebene, KonditionListeID, KonditionGruppe, KonditionSatz, ErloesminderungsKonto, RueckstellungKonto, DezimalstellenPreis, DezimalstellenSatz, KonditionTyp, AlleArtikelBeruecksichtigen, Basis, BasisEW, Betrag, BetragEW)
+VALUES (1, 4801, 48011, 1, 1, 'KL1', 'SKONTO', 2, '4400', '3070', 2, 2, 0, 0, 240, 240, 4.8, 4.8),
+       (1, 4801, 48011, 2, 2, 'KL1', 'BONUS', 3, '4400', '3070', 2, 2, 1, 0, 240, 240, 7.2, 7.2)
+GO
 DELETE FROM ELBELORSachkonten WHERE Mandant = 1
 GO
 INSERT INTO ELBELORSachkonten (Mandant, Kto, Bezeichnung, KtoArt, Preset) VALUES (1, '4400', 'Erlösminderungen', 'S', 'S')
@@ -69,9 +74,16 @@ INSERT INTO ELBELORFestkonten (Mandant, Typ, AbPeriode, Kto) VALUES (1, 2, 0, '1
 GO
 INSERT INTO ELBELORFestkonten (Mandant, Typ, AbPeriode, Kto) VALUES (1, 3, 0, '')
 GO
+-- user field of the document types: print the conditions (KOND-07)
+ALTER TABLE ELBELORVKBelegarten ADD USER_IstKonditionenDrucken smallint NULL
+GO
+DELETE FROM USysClassFields WHERE Class = 'VKBelegart' AND Field = 'USER_IstKonditionenDrucken'
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_IstKonditionenDrucken', 3, 'Konditionen drucken', 255, -1, 0, 0, 0)
+GO
 DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VRE'
 GO
-INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, StatistikUmsatzWirkung, USER_IstStaffelKonditionenAuto) VALUES ('VRE', 'Rechnung', 1, 0)
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, StatistikUmsatzWirkung, USER_IstStaffelKonditionenAuto, USER_IstKonditionenDrucken) VALUES ('VRE', 'Rechnung', 1, 0, -1)
 GO
 DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 4801
 GO
