@@ -1,0 +1,153 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.ErwDruck;
+using belnetor.Sage100.Wawi.ErwDruck.Helper;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Xunit;
+
+namespace ErwDruck.Tests
+{
+    /// <summary>The extended-print jobs on the seeded order confirmation BelID 1 (VVB 5001 for D100, rule 1, print process 6).</summary>
+    public class ErwDruckJobTests
+    {
+        private static dynamic Queue(Mandant man) =>
+            man.MainDevice.QueryFirstOrDefault<dynamic>("SELECT * FROM abaErwDrucksteuerungBelege WHERE Mandant = 1 AND BelID = 1");
+
+        private static Mandant Queued(string file = null)
+        {
+            var man = ErwDruckDatabase.Open(file);
+            ErwDruckHelper.AddErwDruck(man, Erfassungsart.Verkauf, 1, 6, "rptVKAuftragsbestaetigung", "sa");
+            return man;
+        }
+
+        // EDR-04
+        [Fact]
+        public void AddErwDruck_QueuesTheDocumentUnderItsRule()
+        {
+            var man = Queued();
+            var row = Queue(man);
+            Assert.NotNull(row);
+            Assert.Equal(1L, (long)row.GrundlagenId);
+            Assert.Equal(4000L, (long)row.Erfassungsart);
+            Assert.Null(row.IstGedruckt);   // printer, export and e-mail are all still to do
+            Assert.Null(row.IstExportiert);
+            Assert.Null(row.IstEmailVersendet);
+        }
+
+        // EDR-01
+        [Fact]
+        public void PrintQueue_PrintsThroughTheProcessAndMarksTheRow()
+        {
+            var printDir = Path.Combine(Path.GetTempPath(), "edr-print-" + Guid.NewGuid().ToString("N"));
+            Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", printDir);
+            try
+            {
+                var man = Queued();
+                var manager = new ErwDruckBelegeManager(man, ExecuteMode.Print);
+                manager.Execute();
+
+                var row = Queue(man);
+                Assert.Equal(-1L, (long)row.IstGedruckt);
+                Assert.True(string.IsNullOrEmpty((string)row.FehlerText));
+                var printed = Directory.GetFiles(printDir).Single();
+                var text = File.ReadAllText(printed);
+                Assert.Contains("Report: rptVKAuftragsbestaetigung.Sage.Wawi", text);
+                Assert.Contains("Printer: Buero", text);
+            }
+            finally { Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", null); }
+        }
+
+        // EDR-02
+        [Fact]
+        public void ExportQueue_WritesTheFileNamedByTheRule()
+        {
+            var exportDir = Path.Combine(Path.GetTempPath(), "edr-export-" + Guid.NewGuid().ToString("N"));
+            var man = ErwDruckDatabase.Open();
+            man.MainDevice.Execute("UPDATE abaErwDrucksteuerung SET ExportPfad = @p WHERE Mandant = 1 AND ID = 1", new { p = exportDir });
+            ErwDruckHelper.AddErwDruck(man, Erfassungsart.Verkauf, 1, 6, "rptVKAuftragsbestaetigung", "sa");
+
+            new ErwDruckBelegeManager(man, ExecuteMode.Export).Execute();
+
+            Assert.Equal(-1L, (long)Queue(man).IstExportiert);
+            Assert.True(File.Exists(Path.Combine(exportDir, "AB_5001.pdf")));
+        }
+
+        // EDR-03
+        [Fact]
+        public void EmailQueue_BuildsTheMailForTheCustomerAddress()
+        {
+            var man = Queued();
+            new ErwDruckBelegeManager(man, ExecuteMode.Email).Execute();
+
+            var mail = man.MainDevice.QueryFirstOrDefault<dynamic>("SELECT * FROM abaMailVersand");
+            Assert.Equal("einkauf@berger.test", (string)mail.MailTo);
+            Assert.Equal("belege@firma.test", (string)mail.MailFrom);
+            Assert.Equal("Ihre Auftragsbestätigung 2026-5001", (string)mail.MailSubject);
+            Assert.StartsWith("anbei Ihre Auftragsbestätigung 2026-5001.", (string)mail.MailBody);
+            Assert.Contains("AB_5001.pdf", (string)mail.MailAtt);
+            // no SMTP server listens on the rule's port: the queue row records the failed send
+            Assert.Equal(2L, (long)Queue(man).IstEmailVersendet);
+            Assert.False(string.IsNullOrEmpty((string)Queue(man).FehlerText));
+        }
+
+        // EDR-05
+        [Fact]
+        public void ReplacePlatzhalterBeleg_FillsTheDocumentFields()
+        {
+            var man = ErwDruckDatabase.Open();
+            var beleg = new Beleg(man, Erfassungsart.Verkauf);
+            Assert.True(beleg.Load(1));
+            Assert.Equal("AB_2026-5001_D100_VK", ErwDruckHelper.ReplacePlatzhalterBeleg(man, beleg, "AB_{Belegjahr}-{Belegnummer}_{A0Empfaenger}_{Erfassungsart}", ""));
+            Assert.Equal("ohne Platzhalter", ErwDruckHelper.ReplacePlatzhalterBeleg(man, beleg, "ohne Platzhalter", ""));
+        }
+
+        // EDR-06
+        [Fact]
+        public void PrepareSendEMail_AddsTheMailTextToThePrintDocument()
+        {
+            var file = ErwDruckDatabase.NewFile();
+            var json = "[{\"PrintDocumentTypeID\":\"VVB\",\"PrintDocumentType\":4000,\"DmsDocumentLinkIntKey1\":1,\"ReportName\":\"rptVKAuftragsbestaetigung\","
+                     + "\"Parameters\":[{\"Name\":\"BelegHandle\",\"Value\":\"1\"},{\"Name\":\"Erfassungsart\",\"Value\":\"4000\"},{\"Name\":\"AdresseAuswahl\",\"Value\":\"2\"}]}]";
+            var output = Run("--db", file, "--plugin", Dll("belnetor.Sage100.Wawi.ErwDruck.RealTimeData.MacroProcesses"), "macro", "PrepareSendEMail", "_PrinterSettings=" + json);
+            Assert.Contains("\"EMailBetreff\":\"Ihre Auftragsbestätigung 2026-5001\"", output);
+            Assert.Contains("\"Anrede\":\"Sehr geehrte Damen und Herren\"", output);
+            Assert.Contains("\"AdresseAuswahl\":2", output);
+        }
+
+        // Rules the queue rests on: only documents of the rule's type are queued; a print process that does not exist and an
+        // export rule without a path end as errors on the row.
+        [Fact]
+        public void QueueRules_TypeFilterAndMissingSettings()
+        {
+            var man = ErwDruckDatabase.Open();
+            ErwDruckHelper.AddErwDruck(man, Erfassungsart.Verkauf, 2, 6, "rptVKAuftragsbestaetigung", "sa");   // VVL: no rule
+            Assert.Equal(0L, man.MainDevice.ExecuteScalar<long>("SELECT COUNT(*) FROM abaErwDrucksteuerungBelege"));
+
+            man.MainDevice.Execute("UPDATE abaErwDrucksteuerung SET DruckprozessTAN = 99, ExportPfad = NULL WHERE Mandant = 1 AND ID = 1");
+            ErwDruckHelper.AddErwDruck(man, Erfassungsart.Verkauf, 1, 99, "rptVKAuftragsbestaetigung", "sa");
+            new ErwDruckBelegeManager(man, ExecuteMode.Print).Execute();
+            Assert.Equal(2L, (long)Queue(man).IstGedruckt);
+            Assert.Contains("Kein Druckprozess für die Grundlage 1", (string)Queue(man).FehlerText);
+
+            new ErwDruckBelegeManager(man, ExecuteMode.Export).Execute();
+            Assert.Equal(2L, (long)Queue(man).IstExportiert);
+            Assert.Contains("Exportpfad für Grundlage 1 nicht angegeben", (string)Queue(man).FehlerText);
+        }
+
+        private static string Dll(string name) => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name + ".dll");
+
+        private static string Run(params string[] args)
+        {
+            var previous = Console.Out;
+            var writer = new StringWriter();
+            Console.SetOut(writer);
+            try { RenlarexHost.Program.Main(args); }
+            finally { Console.SetOut(previous); }
+            return writer.ToString();
+        }
+    }
+}
