@@ -42,6 +42,8 @@ CREATE TABLE abaKondVKBelPos (
     BelId int NOT NULL,
     BelPosID int NOT NULL,
     KonditionID int NOT NULL,
+    BezeichnungListe varchar(255) NULL,
+    BezeichnungGruppe varchar(255) NULL,
     Ebene smallint NULL,
     KonditionListeID varchar(255) NULL,
     KonditionGruppe varchar(255) NULL,

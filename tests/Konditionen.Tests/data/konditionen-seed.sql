@@ -58,9 +58,9 @@ GO
 DELETE FROM abaKondVKBelPos WHERE Mandant = 1
 GO
 -- the conditions stored on line 48011 of invoice 4801 (KOND-07 prints them): 2 % of 240.00 = 4.80 and the 3 % bonus
-INSERT INTO abaKondVKBelPos (Mandant, BelId, BelPosID, KonditionID, Ebene, KonditionListeID, KonditionGruppe, KonditionSatz, ErloesminderungsKonto, RueckstellungKonto, DezimalstellenPreis, DezimalstellenSatz, KonditionTyp, AlleArtikelBeruecksichtigen, Basis, BasisEW, Betrag, BetragEW)
-VALUES (1, 4801, 48011, 1, 1, 'KL1', 'SKONTO', 2, '4400', '3070', 2, 2, 0, 0, 240, 240, 4.8, 4.8),
-       (1, 4801, 48011, 2, 2, 'KL1', 'BONUS', 3, '4400', '3070', 2, 2, 1, 0, 240, 240, 7.2, 7.2)
+INSERT INTO abaKondVKBelPos (Mandant, BelId, BelPosID, KonditionID, BezeichnungGruppe, Ebene, KonditionListeID, KonditionGruppe, KonditionSatz, ErloesminderungsKonto, RueckstellungKonto, DezimalstellenPreis, DezimalstellenSatz, KonditionTyp, AlleArtikelBeruecksichtigen, Basis, BasisEW, Betrag, BetragEW)
+VALUES (1, 4801, 48011, 1, 'Sofortrabatt', 1, 'KL1', 'SKONTO', 2, '4400', '3070', 2, 2, 0, 0, 240, 240, 4.8, 4.8),
+       (1, 4801, 48011, 2, 'Jahresbonus', 2, 'KL1', 'BONUS', 3, '4400', '3070', 2, 2, 1, 0, 240, 240, 7.2, 7.2)
 GO
 DELETE FROM ELBELORSachkonten WHERE Mandant = 1
 GO
