@@ -2901,3 +2901,15 @@ ALTER TABLE ELBELOREKBelege ADD A1AnsprechpartnerID int NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD RechnungAnsprechpartnerID int NULL
 GO
+-- 066 belnetor.Sage100.Wawi.Konditionen: the demand causers of purchase document lines (price origin: the purchase line
+-- covering a sales line)
+CREATE TABLE ELBELOREKBelegePositionenBedarfVerursacher (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    VerursacherID int NOT NULL,
+    Verursachertyp int NOT NULL,
+    PRIMARY KEY (Mandant, BelPosID, VerursacherID, Verursachertyp)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenBedarfVerursacher AS SELECT * FROM ELBELOREKBelegePositionenBedarfVerursacher
+GO

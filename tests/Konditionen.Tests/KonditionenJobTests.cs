@@ -73,6 +73,18 @@ namespace Konditionen.Tests
             Assert.Contains("Jahresbonus", (string)journal.BuchungsText);
         }
 
+        // KOND-04
+        [Fact]
+        public void CreatePreisherkunftList_ShowsThePriceOriginOfEachLine()
+        {
+            var man = KonditionenDatabase.Open();
+            var list = belnetor.Sage100.Wawi.Konditionen.Helper.PreisherkunftHelper.CreatePreisherkunftList(man, Invoice(man));
+            Assert.Equal("Pos. 1: A-100 - Schraube M8", list.First().Bezeichnung);
+            var price = list.Single(i => i.Preisherkunft == belnetor.Sage100.Wawi.Konditionen.Preisherkunft.PreisherkunftTyp.PosPreis);
+            Assert.Equal(20m, price.Betrag);
+            Assert.Equal(240m, price.Gesamt);
+        }
+
         // KOND-07
         [Fact]
         public void PrintVKArtikelpos_WritesTheInvoiceEffectiveConditionsForThePrint()
