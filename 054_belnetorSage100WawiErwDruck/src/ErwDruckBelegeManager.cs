@@ -19,7 +19,6 @@ using belnetor.Sage100.Integration.Entities;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Print;
 using Renlarex.Core.Base;
-using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 

@@ -11,8 +11,6 @@ namespace Renlarex.Core.Tools
 
         public MandantProperties(PropertyManager manager) { _manager = manager; }
 
-        /// <summary>The company language (German).</summary>
-        public string Sprache { get; set; } = "D";
 
         public const int IdAuftragsbearbeitungSequentielleSpeicherung = 59001;
         public const int IdLagerwirtschaftAuslagerungsmethode = 59002;
@@ -72,6 +70,10 @@ namespace Renlarex.Core.Tools
         public short PpsKostenberechnungsBasis { get => Get(IdPpsKostenberechnungsBasis, 0); set => _set[IdPpsKostenberechnungsBasis] = value; }
 
         public bool GetBoolean(int id) => GetBoolean(id, false);
+
+        public const int IdSprache = 59020;
+        /// <summary>The company's language (property 59020); without a row, "D".</summary>
+        public string Sprache => ConversionHelper.ToString(_manager.GetValue(IdSprache) ?? "D");
 
         public short GetInt16(int id) => Get(id, 0);
 

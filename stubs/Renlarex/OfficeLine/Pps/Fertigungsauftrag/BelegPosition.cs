@@ -40,10 +40,20 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }
+        /// <summary>The handle of a position not saved yet.</summary>
+        public int BelegPositionsHandleIntern { get; set; }
         public short Position { get; set; }
         /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
         public string RessourceTyp { get; set; } = string.Empty;
         public string RessourceNummer { get; set; } = string.Empty;
+        public PositionstypBelegposition PositionType => RessourceTyp == "MA" ? PositionstypBelegposition.ArtikelMaterial
+            : RessourceTyp == "FF" ? PositionstypBelegposition.Fremdfertigung : PositionstypBelegposition.Ressource;
+        /// <summary>The article of a material position (its resource number).</summary>
+        public string Artikelnummer => RessourceNummer;
+        public string Matchcode { get; set; } = string.Empty;
+        public string Lagermengeneinheit { get; set; } = string.Empty;
+        /// <summary>The entry screen's state of the position (IsSelected, IsDeleted).</summary>
+        public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
         public int AuspraegungsHandle { get; set; }
         public int PlatzHandle { get; set; }
         public decimal Menge { get; set; }
@@ -62,17 +72,14 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal Leistungsgrad { get; set; }
         public bool IstAktiv { get; set; } = true;
         public List<ArbeitsgangPosition> ArbeitsgangPositionen { get; } = new List<ArbeitsgangPosition>();
-        public Renlarex.OfficeLine.Shared.ParameterBag GARRITIXProperties { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
+        public Renlarex.OfficeLine.Shared.ParameterBag GARRITIXProperties { get; set; } = new Renlarex.OfficeLine.Shared.ParameterBag();
         /// <summary>Loss kind ("%" for a rate) and loss of the position.</summary>
         public string Schwundart { get; set; } = string.Empty;
         public decimal Schwund { get; set; }
         public string Dimensionstext { get; set; } = string.Empty;
-        public string Matchcode { get; set; } = string.Empty;
         /// <summary>The planned unit price of the position (its Preis) in the company currency.</summary>
         public decimal SollEinzelpreis => Preis;
         public string Wkz { get; set; } = "EUR";
-        /// <summary>The kind of position by its resource type (MA = material).</summary>
-        public PositionstypBelegposition PositionType => RessourceTyp == "MA" ? PositionstypBelegposition.Materialposition : PositionstypBelegposition.Ressourceposition;
 
         internal void LoadArbeitsgaenge(Mandant mandant)
         {

@@ -27,9 +27,12 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Wareneingangsbeleg = Einkauf,
         Lieferschein = Verkauf,
         InternerLieferschein = Verkauf,
+        // the sales captures the reservations (043) name
+        Auftrag = Verkauf,
+        Angebot = Verkauf,
+        AbfAuftrag = Verkauf,
         // extended print (054): sales documents and orders are sales captures; the banking documents are a capture of their own
         VKBeleg = Verkauf,
-        Auftrag = Verkauf,
         BANOpShDokumente = 4400,
     }
 }

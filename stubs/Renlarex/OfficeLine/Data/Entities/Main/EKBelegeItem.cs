@@ -1,20 +1,46 @@
-// Stand-in for the Renlarex host: EKBelegeItem (Renlarex.OfficeLine.Data.Entities.Main), a row of KHKEKBelege.
+// Stand-in for the Renlarex host: EKBelegeItem (Renlarex.OfficeLine.Data.Entities.Main), a row of KHKEKBelege (saved through the
+// view's update trigger). The ...Value members give the value of the column without the suffix (0/empty when NULL).
+using System;
+
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
-    public class EKBelegeItem
+    public class EKBelegeItem : EntityItem
     {
         public short Mandant { get; set; }
         public int BelID { get; set; }
-        public string BelegkennzeichenValue { get; set; }
-        public int LagerJobIDValue { get; set; }
-        // read from the columns without the Value suffix (EntityTable)
-        public string A0EmpfaengerValue { get; set; }
-        public string SpracheValue { get; set; }
-        public string BearbeiterValue { get; set; }
-        public int A0AnsprechpartnerIDValue { get; set; }
-        public int A1AnsprechpartnerIDValue { get; set; }
-        public int A1AdressNrValue { get; set; }
-        public int RechnungAnsprechpartnerIDValue { get; set; }
-        public System.DateTime StatusDatumValue { get; set; }
+        public string Belegkennzeichen { get; set; }
+        public string BelegkennzeichenValue { get => Belegkennzeichen; set => Belegkennzeichen = value; }
+        public int? LagerJobID { get; set; }
+        public int LagerJobIDValue { get => LagerJobID ?? 0; set => LagerJobID = value; }
+        public short? Belegjahr { get; set; }
+        public short BelegjahrValue => Belegjahr ?? 0;
+        public int? Belegnummer { get; set; }
+        public int BelegnummerValue => Belegnummer ?? 0;
+        public string Belegart { get; set; }
+        public string Sprache { get; set; }
+        public string Formularvariante { get; set; }
+        /// <summary>1 = parked.</summary>
+        public short? SaveStatus { get; set; }
+        /// <summary>Print status: 1 print started, 2 printed.</summary>
+        public short? Status { get; set; }
+        public DateTime? StatusDatum { get; set; }
+        public string StatusBearbeiter { get; set; }
+        public int? Druckprozess { get; set; }
+        public int DruckprozessValue => Druckprozess ?? 0;
+        // the columns the extended print (054) reads, as ...Value (0/empty when NULL)
+        public string A0Empfaenger { get; set; }
+        public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
+        public int? A1AdressNr { get; set; }
+        public int A1AdressNrValue => A1AdressNr ?? 0;
+        public string SpracheValue => Sprache ?? string.Empty;
+        public string Bearbeiter { get; set; }
+        public string BearbeiterValue => Bearbeiter ?? string.Empty;
+        public int? A0AnsprechpartnerID { get; set; }
+        public int A0AnsprechpartnerIDValue => A0AnsprechpartnerID ?? 0;
+        public int? A1AnsprechpartnerID { get; set; }
+        public int A1AnsprechpartnerIDValue => A1AnsprechpartnerID ?? 0;
+        public int? RechnungAnsprechpartnerID { get; set; }
+        public int RechnungAnsprechpartnerIDValue => RechnungAnsprechpartnerID ?? 0;
+        public DateTime StatusDatumValue => StatusDatum ?? DateTime.MinValue;
     }
 }
