@@ -78,20 +78,38 @@ namespace ErwDruck.Tests
 
         // EDR-03
         [Fact]
-        public void EmailQueue_BuildsTheMailForTheCustomerAddress()
+        public void EmailQueue_SendsTheMailToTheCustomerAddress()
         {
-            var man = Queued();
-            new ErwDruckBelegeManager(man, ExecuteMode.Email).Execute();
+            var dir = Path.Combine(Path.GetTempPath(), "edr-mail-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            System.Diagnostics.Process.Start("chmod", "777 " + dir).WaitForExit();
+            var user = Environment.UserName == "root" ? "-u nobody " : "";
+            // smtp-sink on the rule's server 127.0.0.1:2525, announcing no AUTH, writing each mail into the folder
+            using (var sink = System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("/usr/sbin/smtp-sink", $"-a {user}-d {dir}/%H%M%S. 127.0.0.1:2525 10") { UseShellExecute = false }))
+            {
+                try
+                {
+                    for (int i = 0; i < 50; i++)
+                    {
+                        try { using (new System.Net.Sockets.TcpClient("127.0.0.1", 2525)) break; }
+                        catch (System.Net.Sockets.SocketException) { System.Threading.Thread.Sleep(100); }
+                    }
+                    var man = Queued();
+                    new ErwDruckBelegeManager(man, ExecuteMode.Email).Execute();
 
-            var mail = man.MainDevice.QueryFirstOrDefault<dynamic>("SELECT * FROM abaMailVersand");
-            Assert.Equal("einkauf@berger.test", (string)mail.MailTo);
-            Assert.Equal("belege@firma.test", (string)mail.MailFrom);
-            Assert.Equal("Ihre Auftragsbestätigung 2026-5001", (string)mail.MailSubject);
-            Assert.StartsWith("anbei Ihre Auftragsbestätigung 2026-5001.", (string)mail.MailBody);
-            Assert.Contains("AB_5001.pdf", (string)mail.MailAtt);
-            // no SMTP server listens on the rule's port: the queue row records the failed send
-            Assert.Equal(2L, (long)Queue(man).IstEmailVersendet);
-            Assert.False(string.IsNullOrEmpty((string)Queue(man).FehlerText));
+                    var mail = man.MainDevice.QueryFirstOrDefault<dynamic>("SELECT * FROM abaMailVersand");
+                    Assert.Equal("einkauf@berger.test", (string)mail.MailTo);
+                    Assert.Equal("belege@firma.test", (string)mail.MailFrom);
+                    Assert.Equal("Ihre Auftragsbestätigung 2026-5001", (string)mail.MailSubject);
+                    Assert.StartsWith("anbei Ihre Auftragsbestätigung 2026-5001.", (string)mail.MailBody);
+                    Assert.Equal(1L, (long)mail.IstGesendet);
+                    Assert.Equal(-1L, (long)Queue(man).IstEmailVersendet);
+                    var sent = File.ReadAllText(Directory.GetFiles(dir).Single());
+                    Assert.Contains("To: einkauf@berger.test", sent);
+                    Assert.Contains("filename=AB_5001.pdf", sent);
+                }
+                finally { sink.Kill(); }
+            }
         }
 
         // EDR-05
