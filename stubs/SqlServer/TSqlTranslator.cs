@@ -38,6 +38,8 @@ namespace SqlServerStandIn
         private static readonly Regex SysObjects = new Regex(@"\bsys\.objects\b", Opt);
         private static readonly Regex InfoSchemaColumns = new Regex(@"\bINFORMATION_SCHEMA\.COLUMNS\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
+        // a parameter plus/minus a whole number (@liefertermin - 1): days when the parameter is a date (SQLite would subtract from the text)
+        private static readonly Regex ParamPlusNumber = new Regex(@"(?<![*/%]\s*)(?<![\w.@])(@\w+)\s*([-+])\s*(\d+)\b(?!\s*[*/%.(])", Opt);
         // datetime minus days as the last argument of DATEDIFF: DATEDIFF(WEEK, 0, MIN(d)-1) (SQLite would subtract from the text)
         private static readonly Regex DateDiffMinusDays = new Regex(@"(\bDATEDIFF\s*\(\s*\w+\s*,\s*[^,()]+,\s*)((?:MIN|MAX)\s*\(\s*[\w.\[\]]+\s*\)|[\w.\[\]]+)\s*-\s*(\d+)(?=\s*\))", Opt);
         private static readonly Regex Truncate = new Regex(@"\bTRUNCATE\s+TABLE\b", Opt);
@@ -90,11 +92,12 @@ namespace SqlServerStandIn
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = SysObjects.Replace(code, "(SELECT name, type FROM sqlite_master)");
-            code = InfoSchemaColumns.Replace(code, "(SELECT m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
+            code = InfoSchemaColumns.Replace(code, "(SELECT 'main' AS TABLE_CATALOG, m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
             code = LeftRightCall.Replace(code, m => "TSQL_" + m.Groups[1].Value.ToUpperInvariant() + "(");
             code = FormatCall.Replace(code, "TSQL_FORMAT(");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
             code = Dbts.Replace(code, "(SELECT DBTS_BLOB(v) FROM __dbts)");
+            code = ParamPlusNumber.Replace(code, "TSQL_ADD($1, $2$3)");
             code = RewriteDateDiffDays(code);
             code = RewriteConvert(code);
             code = RewriteCast(code);

@@ -27,5 +27,10 @@ namespace Renlarex.OfficeLine.Engine
             var lines = new[] { adresse.Name1, adresse.Name2, adresse.LieferZusatz, adresse.LieferStrasse, ort, mitLand ? adresse.LieferLand : null };
             return string.Join(Environment.NewLine, lines.Where(s => !string.IsNullOrWhiteSpace(s)));
         }
+
+        /// <summary>The delivery address of an address record, with its country when one is set.</summary>
+        public string Format(Renlarex.OfficeLine.Data.Entities.Main.AdressenItem adresse) =>
+            Format(0, adresse.Anrede, adresse.Name1, adresse.Name2, null, adresse.LieferZusatz, adresse.LieferStrasse, adresse.LieferLand,
+                   adresse.LieferPLZ, adresse.LieferOrt, !string.IsNullOrWhiteSpace(adresse.LieferLand));
     }
 }

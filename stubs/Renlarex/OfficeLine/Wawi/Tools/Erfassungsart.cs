@@ -46,5 +46,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // stock movements of other parties' goods (consumption / receipt)
         Fremdverbrauch = 4300,
         Fremdwareneingang = 4400,
+        // extended print (054): sales documents and orders are sales captures; the banking documents are a capture of their own
+        VKBeleg = Verkauf,
+        BANOpShDokumente = 4500,
     }
 }

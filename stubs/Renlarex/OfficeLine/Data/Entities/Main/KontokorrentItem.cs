@@ -20,5 +20,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Matchcode { get; set; }
         public string Gruppe { get; set; }
         public string GruppeValue => Gruppe ?? string.Empty;
+        public string KtoArt { get; set; }
+        public string KtoArtValue => KtoArt ?? string.Empty;
+        public string Rechnungskreis { get; set; }
+        public string RechnungskreisValue => Rechnungskreis;
     }
 }

@@ -28,6 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? Druckprozess { get; set; }
         public int DruckprozessValue => Druckprozess ?? 0;
         // 060 (labels): recipient and addresses of the document
+        // the columns the extended print (054) reads, as ...Value (0/empty when NULL)
         public string A0Empfaenger { get; set; }
         public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
         public string A0Matchcode { get; set; }
@@ -36,5 +37,16 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? A1AdressNr { get; set; }
         public int A1AdressNrValue => A1AdressNr ?? 0;
         public string SpracheValue => Sprache ?? string.Empty;
+        public string Bearbeiter { get; set; }
+        public string BearbeiterValue => Bearbeiter ?? string.Empty;
+        public int? A0AnsprechpartnerID { get; set; }
+        public int A0AnsprechpartnerIDValue => A0AnsprechpartnerID ?? 0;
+        public int? A1AnsprechpartnerID { get; set; }
+        public int A1AnsprechpartnerIDValue => A1AnsprechpartnerID ?? 0;
+        public int? RechnungAnsprechpartnerID { get; set; }
+        public int RechnungAnsprechpartnerIDValue => RechnungAnsprechpartnerID ?? 0;
+        public DateTime StatusDatumValue => StatusDatum ?? DateTime.MinValue;
+        public string Rechnungsempfaenger { get; set; }
+        public string RechnungsempfaengerValue => Rechnungsempfaenger ?? string.Empty;
     }
 }
