@@ -34,6 +34,15 @@ namespace belnetor.Shared.Data
         Numeric = 7,
         Float = Numeric,
         Fliesskomma = Numeric,
-        Memo = 8
+        Memo = 8,
+        // names of the RENROZO batches (086); the integer and key fields share one case, so they stay distinct
+        Datetime = Date,
+        Ja_Nein_Feld = Boolean,
+        Text_Feld = Text,
+        Zeitfeld = Date,
+        Zahlenfeld_Integer = Integer,
+        Zahlenfeld_Schluessel = LongInteger,
+        Zahlenfeld_Real = Money,
+        Menge = Money
     }
 }

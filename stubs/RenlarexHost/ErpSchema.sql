@@ -2859,3 +2859,9 @@ ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
 GO
+-- RENROZO batches (086): descriptions of the security permissions (Mandant.Security.Permissions)
+CREATE TABLE USysSecurityPermissions (
+    Permission varchar(255) NOT NULL PRIMARY KEY,
+    Description varchar(255) NULL
+)
+GO

@@ -6,6 +6,9 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
+using EKBelegPositionTypen = Renlarex.OfficeLine.Wawi.Tools.Positionstyp;
+using VKBelegPositionTypen = Renlarex.OfficeLine.Wawi.Tools.Positionstyp;
+using BelStatus = Renlarex.OfficeLine.Wawi.Tools.BelegSpeicherstatus;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Data
 {

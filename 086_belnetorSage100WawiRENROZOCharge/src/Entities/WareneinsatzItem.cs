@@ -23,6 +23,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Entities
             ReflectionHelper.CopyProperties(item, this);
         }
 
+        /// <summary>The same from a row of the goods-usage table (025's WareneinsatzItem).</summary>
+        public WareneinsatzItem(belnetor.RENROZO.Chargen.Wareneinsatz.WareneinsatzItem item) : this()
+        {
+            ReflectionHelper.CopyProperties(item, this);
+        }
+
         [SqlIgnoreProperty()]
         public ParameterBag Bag { get => _bag; }
     }

@@ -51,6 +51,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Helper
             }
         }
 
+        // the forms the batch helpers call (as 029's TraceLog)
+        public static void LogVerbose(string message) { Logger.Verbose(message); }
+        public static void LogWarning(string message) { Logger.Warning(message); }
+        public static void LogError(string message) { Logger.Error(message); }
+
         public static void LogException(Exception ex)
         {
             // The message and stack trace are joined with commas around a line break.

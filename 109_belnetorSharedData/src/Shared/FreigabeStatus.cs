@@ -27,7 +27,12 @@ namespace belnetor.Shared
         // the reservations (037) show this state as "S" beside the special release
         Retourniert = Sonderfreigabe,
         // a pallet without batches and serial numbers (026): the release does not apply
-        Unimportant = 6
+        Unimportant = 6,
+        // names of the RENROZO batches (086)
+        GESPERRT = Gesperrt,
+        BEPROBUNG = Unbeprobt,
+        FREIGEGEBEN = Freigegeben,
+        SONDERFREIGABE = Sonderfreigabe
     }
 
     /// <summary>

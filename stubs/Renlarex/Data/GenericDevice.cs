@@ -415,6 +415,16 @@ namespace Renlarex.OfficeLine.Data
         public decimal GetDecimal(string field, string table, string where, decimal defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDecimal(GetValue(field, table, where) ?? defaultValue);
         public DateTime GetDateTime(string field, string table, string where, DateTime defaultValue) => Renlarex.Core.Tools.ConversionHelper.ToDateTime(GetValue(field, table, where) ?? defaultValue);
 
+        /// <summary>SELECT MAX(field) FROM table WHERE where, as the column's value (an integer column as int); DBNull
+        /// when nothing matches.</summary>
+        public object Max(string field, string table, string where)
+        {
+            var sb = new StringBuilder("SELECT MAX(").Append(field).Append(") FROM ").Append(table);
+            if (!string.IsNullOrWhiteSpace(where)) sb.Append(" WHERE ").Append(where);
+            var v = _conn.NewCommand(sb.ToString()).ExecuteScalar();
+            return v is long l && l >= int.MinValue && l <= int.MaxValue ? (object)(int)l : v;
+        }
+
         /// <summary>SELECT SUM(field) FROM table WHERE where; 0 when nothing matches.</summary>
         public decimal Sum(string field, string table, string where)
         {

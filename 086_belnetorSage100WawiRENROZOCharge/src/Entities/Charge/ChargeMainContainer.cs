@@ -1,5 +1,6 @@
 using belnetor.RENROZO.Chargen;
 using belnetor.Shared.Data;
+using UserDefinedField = belnetor.Shared.Data.UserDefinedField;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using Renlarex.OfficeLine.Engine;

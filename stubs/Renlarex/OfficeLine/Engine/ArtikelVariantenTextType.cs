@@ -4,6 +4,8 @@ namespace Renlarex.OfficeLine.Engine
     public enum ArtikelVariantenTextType
     {
         Kurztext = 0,
-        Langtext = 1
+        Langtext = 1,
+        // the RENROZO batches (086) ask for the text in the user's language
+        LanguageDependent = 2
     }
 }

@@ -10,7 +10,10 @@ namespace Renlarex.OfficeLine.Engine
     {
         private readonly GenericDevice _device;
 
-        public MandantSecurity(GenericDevice device) { _device = device; }
+        public MandantSecurity(GenericDevice device) { _device = device; Permissions = new SecPermissions(device); }
+
+        /// <summary>The permissions by name (RENROZO batches, 086).</summary>
+        public SecPermissions Permissions { get; }
 
         public bool ValidateUserPrivilegeRead(string permissionName, string optionName, string userName, short mandant) => Allowed("R", permissionName, optionName, userName, mandant);
         public bool ValidateUserPrivilegeInsert(string permissionName, string optionName, string userName, short mandant) => Allowed("I", permissionName, optionName, userName, mandant);

@@ -22,6 +22,9 @@ namespace Renlarex.OfficeLine.Engine
 
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
 
+        /// <summary>A purchase document number as shown (086): the number, as for sales documents.</summary>
+        public string FormatBelegnummerEK(short belegjahr, int belegnummer) => FormatBelegnummer(ref belegjahr, ref belegnummer);
+
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)
         {

@@ -6,6 +6,6 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class DataServiceLagerplatzbuchungTransfer
     {
-        public List<ChargenEintragTransfer> ChargenEintragTransferCollection { get; set; } = new List<ChargenEintragTransfer>();
+        public ChargenEintragTransferCollection ChargenEintragTransferCollection { get; set; } = new ChargenEintragTransferCollection();
     }
 }

@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
     {
         Neu = 0, Gespeichert = 1, Geparkt = 2, SpeichermodusGeparkt = Geparkt,
         // names of the reservation capture (043): a new document, a loaded one whose changes are not saved yet
-        NeuNichtGespeichert = Neu, GeaendertNichtGespeichert = Gespeichert
+        NeuNichtGespeichert = Neu, GeaendertNichtGespeichert = Gespeichert,
+        // the RENROZO batches (086) list posted documents
+        Gebucht = Gespeichert
     }
 }

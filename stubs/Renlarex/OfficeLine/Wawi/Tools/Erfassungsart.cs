@@ -31,5 +31,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Auftrag = Verkauf,
         Angebot = Verkauf,
         AbfAuftrag = Verkauf,
+        // names of the RENROZO batches (086): the purchase capture by its number, a new order-related purchase order
+        e4100 = Einkauf,
+        BestellungAuftragsbezogenNeu = Einkauf,
     }
 }

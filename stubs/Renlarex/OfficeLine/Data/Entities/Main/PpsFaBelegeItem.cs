@@ -2,12 +2,22 @@
 // (production order head), read by MainEntities.PpsFaBelege.GetItem(BelID, Mandant).
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
-    public class PpsFaBelegeItem
+    public class PpsFaBelegeItem : EntityItem
     {
         public short Mandant { get; set; }
         public int BelID { get; set; }
         public string Artikelnummer { get; set; }
         public int AuspraegungID { get; set; }
         public string Variante { get; set; }
+        // members the RENROZO batches (086) read: cost centre/unit, planned start, printed flag
+        public string Kostenstelle { get; set; }
+        public string Kostentraeger { get; set; }
+        public System.DateTime? Sollstarttermin { get; set; }
+        public bool IstGedruckt { get; set; }
+        public string ArtikelnummerValue => Artikelnummer;
+        public int AuspraegungIDValue => AuspraegungID;
+        public string KostenstelleValue => Kostenstelle;
+        public string KostentraegerValue => Kostentraeger;
+        public System.DateTime SollstartterminValue => Sollstarttermin ?? System.DateTime.MinValue;
     }
 }

@@ -18,6 +18,8 @@ namespace Renlarex.Shared.RealTimeData.Common.Utilities
         public static double ToDouble<T>(this T value) => ConversionHelper.ToDouble(value);
         public static DateTime ToDateTime<T>(this T value) => ConversionHelper.ToDateTime(value);
         public static DateTime? ToNullableDateTime<T>(this T value) => ConversionHelper.IsNullValue(value) || value is string s && s.Trim().Length == 0 ? (DateTime?)null : ConversionHelper.ToDateTime(value);
+        // the form of the RENROZO batches (086), with the culture flag of ToString
+        public static DateTime? ToNullableDateTime<T>(this T value, bool useCurrentCulture) => ToNullableDateTime(value);
         public static string ToString(object value) => ConversionHelper.ToString(value);
         public static string ToString(object value, bool useCurrentCulture) => ConversionHelper.ToString(value, useCurrentCulture);
         public static short ToDBBoolean(object value) => ConversionHelper.ToDBBoolean(value);
