@@ -43,6 +43,11 @@ namespace belnetor.Shared.Data
         Zahlenfeld_Integer = Integer,
         Zahlenfeld_Schluessel = LongInteger,
         Zahlenfeld_Real = Money,
-        Menge = Money
+        Menge = Money,
+        // names of the analysis characteristics (088)
+        Number = Numeric,
+        Memotext = Memo,
+        FreitextMemo = Memo,
+        Zeit = Date
     }
 }

@@ -4,6 +4,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data
     using belnetor.Sage100.Integration.Data;
     using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
     using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
+    using ArtikelAnalysenMerkmaleBewertungItem = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleBewertungItem;
+    using ArtikelAnalysenMerkmaleWiederholungItem = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleWiederholungItem;
+    using ArtikelAnalysenMerkmaleItem = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleItem;
     using belnetor.Shared.Data;
     using Renlarex.Core.Tools;
     using Renlarex.OfficeLine.Engine;

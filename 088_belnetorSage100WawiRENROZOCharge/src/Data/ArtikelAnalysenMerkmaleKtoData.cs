@@ -1,3 +1,4 @@
+using belnetor.RENROZO.Chargen;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -5,7 +6,6 @@ using System.Text;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Plugin;
 using belnetor.Shared.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;

@@ -7,6 +7,7 @@ using Dapper;
 using belnetor.RENROZO.ChargenAnalysen.Entities;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
+using PpsFaBelegePositionenAnalysenMerkmaleItem = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities.PpsFaBelegePositionenAnalysenMerkmaleItem;
 using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 using AnalysenMerkmaleItem = belnetor.RENROZO.ChargenAnalysen.Entities.AnalysenMerkmaleItem;

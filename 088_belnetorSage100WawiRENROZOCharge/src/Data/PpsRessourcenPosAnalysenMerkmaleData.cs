@@ -6,6 +6,7 @@ using System.Linq;
 using belnetor.RENROZO.ChargenAnalysen.Entities;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
+using PpsRessourcenPosAnalysenMerkmaleItem = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities.PpsRessourcenPosAnalysenMerkmaleItem;
 using belnetor.Shared.Data;
 
 using Renlarex.OfficeLine.Engine;

@@ -47,7 +47,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities
 
         #region Public Methods
 
-        public void FillValues(bool useInvariantCulture)
+        public void FillValues(bool useInvariantCulture = false)
         {
             this.FillValues(this, useInvariantCulture);
         }

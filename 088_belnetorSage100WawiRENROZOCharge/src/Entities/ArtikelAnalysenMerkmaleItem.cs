@@ -44,10 +44,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities
         }
 
         [SqlIgnoreProperty]
-        public IList<ArtikelAnalysenMerkmaleBewertungItem> Bewertungen { get; private set; }
+        public List<ArtikelAnalysenMerkmaleBewertungItem> Bewertungen { get; private set; }
 
         [SqlIgnoreProperty]
-        public IList<ArtikelAnalysenMerkmaleWiederholungItem> Wiederholungen { get; private set; }
+        public List<ArtikelAnalysenMerkmaleWiederholungItem> Wiederholungen { get; private set; }
 
         [SqlIgnoreProperty]
         public ParameterBag Bag

@@ -1,3 +1,4 @@
+using belnetor.RENROZO.Chargen;
 using belnetor.RENROZO.ChargenAnalysen;
 using belnetor.Sage100.Integration.Data;
 using System;
@@ -13,7 +14,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities
         public ChargenAnalysenItem()
         {
             _bag = new Renlarex.OfficeLine.Shared.ParameterBag();
-            FormMode = belnetor.RENROZO.ChargenAnalysen.ChargenAnalysenEnum.FormModesAnalysenmerkmale.ChargenAnalysen;
+            FormMode = belnetor.RENROZO.Chargen.ChargenAnalysenEnum.FormModesAnalysenmerkmale.ChargenAnalysen;
         }
 
         public ChargenAnalysenItem(Renlarex.OfficeLine.Engine.Mandant man) : this()

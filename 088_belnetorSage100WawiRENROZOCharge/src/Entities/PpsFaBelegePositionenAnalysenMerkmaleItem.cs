@@ -1,3 +1,4 @@
+using belnetor.RENROZO.Chargen;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Helper;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen;

@@ -6,7 +6,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using System;
-using AbAufrVposChargenEnum = belnetor.RENROZO.ChargenAnalysen.ChargenAnalysenEnum;
+using AbAufrVposChargenEnum = belnetor.RENROZO.Chargen.ChargenAnalysenEnum;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities
 {
