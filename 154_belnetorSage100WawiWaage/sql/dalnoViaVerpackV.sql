@@ -1,7 +1,7 @@
 -- Checkweigher results imported by 154 VerpackVManager.Import (VerpackVData): one row per order statistic
 -- (file *Statistik*) and one per weighed sample (file *Gewichte*); the columns are the properties of Statistik/OrderIn.
 CREATE TABLE dalnoViaVerpackVStatistic (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    VOrderID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Mandant smallint NOT NULL,
     OrderNo varchar(50) NULL,
     ChargeNo varchar(50) NULL,
@@ -35,7 +35,7 @@ CREATE TABLE dalnoViaVerpackVStatistic (
 )
 GO
 CREATE TABLE dalnoViaVerpackVOrder (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    VOrderID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Mandant smallint NOT NULL,
     OrderNo varchar(50) NULL,
     MachineNo int NOT NULL DEFAULT 0,

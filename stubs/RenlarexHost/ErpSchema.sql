@@ -3090,3 +3090,9 @@ CREATE TABLE ELBELORTextbausteineBelegarten (
     PRIMARY KEY (Mandant, Textbaustein, Belegart)
 )
 GO
+-- RENROZO batches (086): descriptions of the security permissions (Mandant.Security.Permissions)
+CREATE TABLE USysSecurityPermissions (
+    Permission varchar(255) NOT NULL PRIMARY KEY,
+    Description varchar(255) NULL
+)
+GO

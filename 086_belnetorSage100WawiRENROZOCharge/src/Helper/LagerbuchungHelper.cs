@@ -4,6 +4,7 @@ using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using System.Linq;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Helper
 {

@@ -49,5 +49,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // extended print (054): sales documents and orders are sales captures; the banking documents are a capture of their own
         VKBeleg = Verkauf,
         BANOpShDokumente = 4500,
+        // names of the RENROZO batches (086): the purchase capture by its number, a new order-related purchase order
+        e4100 = Einkauf,
+        BestellungAuftragsbezogenNeu = Einkauf,
     }
 }
