@@ -6,5 +6,22 @@ namespace belnetor.RENROZO.Paletten
     /// </summary>
     public class BehaviorConfig
     {
+        /// <summary>
+        /// Bit mask of the release states a pallet may have when it is taken or moved: 1 Geliefert, 2 Frei,
+        /// 4 Angehalten, 8 Gesperrt; all four unless a config says otherwise.
+        /// </summary>
+        public int FreigabeStatusZulaessigModus { get; set; } = 15;
+        public bool PaletteNegativeMengeZulassig { get; set; }
+        public PalettenBestandCheck PalettePruefBestand { get; set; } = PalettenBestandCheck.Ignorieren;
+        public PalLagerwirkung LagerWirkung { get; private set; } = PalLagerwirkung.ChangeNothing;
+        public bool WithSplit { get; set; }
+        public bool ForceSplitFullPalette { get; set; }
+        public bool IgnoreWarnungen { get; set; }
+        public bool RemoveEmptyChildPaletten { get; set; } = true;
+
+        public void SetLagerWirkung(PalLagerwirkung lagerWirkung)
+        {
+            LagerWirkung = lagerWirkung;
+        }
     }
 }

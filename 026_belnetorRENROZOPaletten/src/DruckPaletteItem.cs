@@ -1,4 +1,5 @@
 using System.Linq;
+using belnetor.Shared.Data;
 
 namespace belnetor.RENROZO.Paletten
 {
@@ -10,6 +11,52 @@ namespace belnetor.RENROZO.Paletten
         public int DruckJobId { get; set; }
         public int ConnID { get; set; }
         public int ID { get; set; }
+        public short? AnzahlEtiketten { get; set; }
+        public string Drucker { get; set; }
+        public bool? DruckMitVorschau { get; set; }
+        public string Bericht { get; set; }
+
+        [SqlIgnoreProperty]
+        public bool IstVaterPalette => ChildPaletten.Any();
+        [SqlIgnoreProperty]
+        public bool IstMischpalette => Positionen.Select(p => p.Artikelnummer).Distinct().Count() > 1;
+        [SqlIgnoreProperty]
+        public bool IstNormalePalette => !IstVaterPalette && !IstMischpalette;
+
+        /// <summary>
+        /// Printer, report, number of labels and preview of the configuration.
+        /// </summary>
+        public void SetDruckConfig(belnetor.Shared.Data.DruckConfig config)
+        {
+            Drucker = config.Printer;
+            Bericht = config.Report;
+            AnzahlEtiketten = config.Quantity;
+            DruckMitVorschau = config.Preview;
+        }
+
+        public new DruckPaletteItem Clone(bool deep) => (DruckPaletteItem)base.Clone(deep);
+
+        /// <summary>
+        /// The pallet as print item: header and children copied, positions as print positions (deep copies).
+        /// </summary>
+        public static DruckPaletteItem FromPalette(PaletteItem palette)
+        {
+            var result = new DruckPaletteItem();
+            foreach (var prop in typeof(PaletteItem).GetProperties().Where(p => p.CanWrite && p.GetIndexParameters().Length == 0))
+                prop.SetValue(result, prop.GetValue(palette));
+            result.Positionen = new PalettePosItemCollection();
+            foreach (var pos in palette.Positionen)
+            {
+                var druckPos = new DruckPalettePosItem();
+                var clone = pos.Clone(result, true);
+                foreach (var prop in typeof(PalettePosItem).GetProperties().Where(p => p.CanWrite && p.GetIndexParameters().Length == 0))
+                    prop.SetValue(druckPos, prop.GetValue(clone));
+                result.Positionen.Add(druckPos);
+            }
+            result.LadungstraegerCol = palette.LadungstraegerCol.Clone();
+            result.ChildPaletten = palette.ChildPaletten;
+            return result;
+        }
 
         /// <summary>
         /// Sets job, connection and id on the pallet and on its print positions, batches, serial numbers.

@@ -9,6 +9,10 @@ namespace belnetor.RENROZO.Paletten
         KalkUeberBelegPaletten = 1,
         KalkUeberBelegPalettenBeforeSave = 3, 
         KalkUeberStammdaten = 2,
-        KalkUeberStammdatenBeforeSave = 4
+        KalkUeberStammdatenBeforeSave = 4,
+        // names of 095: no calculation, from quantities and conversion factors, from the pallet contents
+        Ohne = KeineKalkulation,
+        BruparMengenErgebnisbasis = KalkUeberStammdaten,
+        Palettenmanagement = KalkUeberBelegPaletten
     }
 }

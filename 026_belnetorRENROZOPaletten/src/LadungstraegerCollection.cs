@@ -19,6 +19,16 @@ namespace belnetor.RENROZO.Paletten
                 Add(item);
         }
 
+        /// <summary>
+        /// Puts the load carrier in; one of the same carrier and type is replaced.
+        /// </summary>
+        public void Merge(LadungstraegerItem item)
+        {
+            if (Contains(item.CollectionKey))
+                Remove(item.CollectionKey);
+            Add(item);
+        }
+
         public LadungstraegerCollection Clone()
         {
             var clone = new LadungstraegerCollection();

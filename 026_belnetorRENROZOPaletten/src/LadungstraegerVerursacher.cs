@@ -7,6 +7,8 @@ namespace belnetor.RENROZO.Paletten
     {
         Automatisch = 0,
         Lieferung = 1,
-        Ruecklieferung = 2
+        Ruecklieferung = 2,
+        // name of 095
+        Rueckgabe = Ruecklieferung
     }
 }

@@ -8,6 +8,10 @@ namespace belnetor.RENROZO.Paletten
         NichtScannen = 0,
         SofortScannen = 1,
         SofortScannenUndBuchen = 3,
-        SofortScannenAusArbeitsplatz = 4
+        SofortScannenAusArbeitsplatz = 4,
+        // names of 095: book at once; per workstation of abaPalettenArbeitsplaetze; per PPS workstation (ELBELORPpsArbeitsplaetze)
+        SofortBuchen = SofortScannenUndBuchen,
+        SofortBuchen_AP_abaPalettenArbeitsplaetze = SofortScannenAusArbeitsplatz,
+        SofortBuchen_AP_ELBELORPpsArbeitsplaetze = 5
     }
 }

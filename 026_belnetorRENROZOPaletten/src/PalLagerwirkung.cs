@@ -8,6 +8,9 @@ namespace belnetor.RENROZO.Paletten
         None = 0,
         Zugang = 1,
         Entnahme = -1,
-        Umbuchung = 2
+        Umbuchung = 2,
+        // names of 095
+        Abgang = Entnahme,
+        ChangeNothing = None
     }
 }

@@ -13,7 +13,7 @@ namespace belnetor.RENROZO.Paletten
     /// </summary>
     public class PaletteData
     {
-        internal PalettenCache _palettenStamm = new PalettenCache();
+        public PalettenCache _palettenStamm = new PalettenCache();
 
         private static readonly string SqlReadOnlyProperties = nameof(PaletteItem.Timestamp);
 

@@ -38,6 +38,51 @@ namespace belnetor.RENROZO.Paletten
         public decimal? Nettogewicht { get; set; }
         public decimal? Bruttogewicht { get; set; }
         public decimal? Taragewicht { get; set; }
+        public DateTime? GescanntDatum { get; set; }
+        public short? Sperrgrund { get; set; }
+        public int? BewegungsId { get; set; }
+        // customer and supplier of the document the pallet lies on (095 fills them from the document)
+        public string Kunde { get; set; }
+        public string KundeMatchcode { get; set; }
+        public string KundeName1 { get; set; }
+        public string KundeName2 { get; set; }
+        public int? KundeAdressNr { get; set; }
+        public string KundeAnrede { get; set; }
+        public string KundeZusatz { get; set; }
+        public string KundeStrasse { get; set; }
+        public string KundeLand { get; set; }
+        public string KundePLZ { get; set; }
+        public string KundeOrt { get; set; }
+        public string KundeILN { get; set; }
+        public string Lieferant { get; set; }
+        public string LieferantMatchcode { get; set; }
+        public string LieferantName1 { get; set; }
+        public string LieferantName2 { get; set; }
+        public string LieferantAnrede { get; set; }
+        public string LieferantZusatz { get; set; }
+        public string LieferantStrasse { get; set; }
+        public string LieferantLand { get; set; }
+        public string LieferantPLZ { get; set; }
+        public string LieferantOrt { get; set; }
+        public string LieferantILN { get; set; }
+        public int? VorIdEk { get; set; }
+        public int? VorIdVk { get; set; }
+        public int? BelIDEK { get; set; }
+        public string BelegnummerEK { get; set; }
+        public int? BelIDVK { get; set; }
+        public string BelegnummerVK { get; set; }
+
+        /// <summary>Language of the labels (095 print).</summary>
+        [SqlIgnoreProperty]
+        public string Sprache { get; set; }
+
+        /// <summary>The location as loaded, before this run moved the pallet.</summary>
+        [SqlIgnoreProperty]
+        public int? LagerPlatzIdLoaded { get; set; }
+
+        /// <summary>Pallets lying on this one (their VaterVersandeinheit is this pallet).</summary>
+        [SqlIgnoreProperty]
+        public PaletteItemCollection ChildPaletten { get; internal set; } = new PaletteItemCollection();
         public byte[] Timestamp { get; set; }
 
         [SqlIgnoreProperty]
@@ -66,12 +111,64 @@ namespace belnetor.RENROZO.Paletten
             clone.UserDefinedFields = UserDefinedFields.Clone();
             clone.Positionen = new PalettePosItemCollection();
             clone.LadungstraegerCol = new LadungstraegerCollection();
+            clone.ChildPaletten = new PaletteItemCollection();
             if (deep)
             {
                 clone.Positionen = Positionen.Clone(clone, true);
                 clone.LadungstraegerCol = LadungstraegerCol.Clone();
             }
             return clone;
+        }
+
+        /// <summary>
+        /// Puts this pallet on the given one: the father key is set and the pallet joins the father's children.
+        /// </summary>
+        public void SetVaterPalette(PaletteItem vater)
+        {
+            VaterVersandeinheit = vater.Versandeinheit;
+            VaterBelegjahr = vater.Belegjahr;
+            VaterVersandeinheitFormatiert = vater.VersandeinheitFormatiert;
+            if (!vater.ChildPaletten.Contains(CollectionKey))
+                vater.ChildPaletten.Add(this);
+        }
+
+        /// <summary>
+        /// Takes the pallet off its father (the caller removes it from the father's children).
+        /// </summary>
+        public void RemoveFromVater()
+        {
+            VaterVersandeinheit = null;
+            VaterBelegjahr = null;
+            VaterVersandeinheitFormatiert = null;
+        }
+
+        /// <summary>
+        /// Takes the positions and load carriers of another copy of the same pallet in: a position of the same key
+        /// gets its quantity, a new one is added.
+        /// </summary>
+        public void Merge(PaletteItem palette)
+        {
+            foreach (var pos in palette.Positionen)
+            {
+                if (Positionen.Contains(pos.CollectionKey))
+                    Positionen[pos.CollectionKey].AddMenge(pos.ToMengePosition(), true);
+                else
+                    Positionen.Add(pos.Clone(this, true));
+            }
+            foreach (var lt in palette.LadungstraegerCol)
+                LadungstraegerCol.Merge(lt.Clone());
+        }
+
+        /// <summary>
+        /// Same pallet on the same location with identical positions and user-defined fields.
+        /// </summary>
+        public bool IsIdentical(PaletteItem palette)
+        {
+            return palette != null
+                && CollectionKey == palette.CollectionKey
+                && LagerplatzID.GetValueOrDefault() == palette.LagerplatzID.GetValueOrDefault()
+                && UserDefinedFields.IsIdentical(palette.UserDefinedFields)
+                && Positionen.IsIdentical(palette.Positionen);
         }
 
         private int NextStID()

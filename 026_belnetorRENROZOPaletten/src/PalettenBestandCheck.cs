@@ -11,6 +11,13 @@ namespace belnetor.RENROZO.Paletten
         InfoMessageNotInBestand = 3,
         WarningMessageInBestand = 4,
         ErrorMessageInBestand = 5,
-        InfoMessageInBestand = 6
+        InfoMessageInBestand = 6,
+        // names of 095: Yes/Warn check a taking from a pallet not in stock, YesZugang/WarnZugang a receipt onto one in stock
+        Ignorieren = NoMessage,
+        Fehler = ErrorMessageNotInBestand,
+        Yes = ErrorMessageNotInBestand,
+        Warn = WarningMessageNotInBestand,
+        YesZugang = ErrorMessageInBestand,
+        WarnZugang = WarningMessageInBestand
     }
 }

@@ -42,7 +42,7 @@ namespace belnetor.RENROZO.Paletten
         /// <summary>
         /// These caches are not read or written anywhere in this class.
         /// </summary>
-        protected internal List<ChargeItem> _chargenCache = new List<ChargeItem>();
+        protected internal List<belnetor.Shared.Data.ChargeItem> _chargenCache = new List<belnetor.Shared.Data.ChargeItem>();
         protected internal List<belnetor.Shared.Data.SeriennummerItem> _seriennummernCache = new List<belnetor.Shared.Data.SeriennummerItem>();
 
         public PalettenManagerBase(IDbConnection conn, IDbTransaction trans, short manId, BehaviorConfig behaviourConfig

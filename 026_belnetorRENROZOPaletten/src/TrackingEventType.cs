@@ -24,6 +24,13 @@ namespace belnetor.RENROZO.Paletten
         VerbundLoeschen = 16,
         CreateIntermandanten = 17,
         Import = 18,
-        Customized = 99
+        Customized = 99,
+        // names of 095
+        Fertigung = Produktion,
+        CreatePalette = Create,
+        VkKomiAbg = Kommissionierung,
+        Beleg = 19,
+        MovePalette = 20,
+        AfterMovePalette = 21
     }
 }

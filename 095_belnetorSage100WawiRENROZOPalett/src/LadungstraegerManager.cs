@@ -11,6 +11,7 @@ using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using System.Linq;
+using AccountFormPosting = Renlarex.OfficeLine.Wawi.Tools.Erfassungsart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 {
@@ -104,7 +105,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 
             VerleihWirkung wirkKennungVerleih = BasicFunctions.BelegartGetVerleihbewegungsArtKennung(_man, _beleg.Kennzeichen);
 
-            if (wirkKennungVerleih == VerleihWirkung.KeineVerleihWirkung)
+            if (wirkKennungVerleih == VerleihWirkung.None)
                 return true; 
 
             var bewegungsArtNeu = new Verleihbewegungsarten().VerleihbewegungsArt(_man, (short)wirkKennungVerleih);
@@ -166,7 +167,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                 return;
 
             VerleihWirkung wirkKennung = BasicFunctions.BelegartGetVerleihbewegungsArtKennung(_man, _beleg.Kennzeichen);
-            if (wirkKennung == VerleihWirkung.KeineVerleihWirkung)
+            if (wirkKennung == VerleihWirkung.None)
                 return;
 
             var bewegungsArt = new Verleihbewegungsarten().VerleihbewegungsArt(_man, (short)wirkKennung);

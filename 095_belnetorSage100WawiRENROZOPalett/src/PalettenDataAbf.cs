@@ -7,6 +7,7 @@ using belnetor.Shared.Data;
 using Dapper;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System;
@@ -561,7 +562,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 				// beleg - Stueckliste
 				// - BelID = beleg.Handle, BelPosID = belegPos.Handle, BelPosStID = belegStck.Handle
 
-				var belPaletteInserteSql = SqlBuilder.GetSqlInsertString<PaletteShortItem>(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(),
+				var belPaletteInserteSql = SqlBuilder.GetSqlInsertString<PaletteItem>(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(),
 					$@"aba{vkek}Paletten",
 					$@"BelId,BelPosId{(vk ? @",BelPosStId" : "")}",
 					$@"RFID,Timestamp");

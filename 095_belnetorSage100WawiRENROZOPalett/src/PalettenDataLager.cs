@@ -1,4 +1,5 @@
 using belnetor.RENROZO.Paletten;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 using Renlarex.OfficeLine.Engine;

@@ -8,6 +8,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Shared;
 using belnetor.Shared.Data;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 using belnetor.RENROZO.Chargen;
@@ -338,7 +339,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                 // nothing and still commits an empty transaction.
                 if (container.Paletten.Count > 0)
                     queries.Add(new CommandDefinition(
-                        SqlBuilder.GetSqlInsertString<PaletteShortItem>
+                        SqlBuilder.GetSqlInsertString<PaletteItem>
                         (man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(),
                         "abaPpsPaletten", incrementalKeysFields,
                         "Timestamp"),

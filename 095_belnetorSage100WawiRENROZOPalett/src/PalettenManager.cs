@@ -3,11 +3,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 	using belnetor.RENROZO;
 	using belnetor.RENROZO.Chargen;
 	using belnetor.RENROZO.Paletten;
+	using belnetor.Sage100.Integration;
 	using belnetor.Sage100.Integration.Telrirel;
 	using belnetor.Sage100.Integration.Data;
 	using belnetor.Sage100.Integration.Extensions;
 	using belnetor.Sage100.Integration.Lager;
-	using belnetor.Sage100.Integration.Lager.View;
 	using belnetor.Sage100.Integration.Logging;
 	using belnetor.Sage100.Integration.Pps;
 	using belnetor.Sage100.Integration.Reservierung;
@@ -23,6 +23,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 	using Renlarex.OfficeLine.Wawi.LagerEngine;
 	using Renlarex.OfficeLine.Wawi.Tools;
 	using Renlarex.Shared.Core;
+	using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
+	using ChargeItem = belnetor.Shared.Data.ChargeItem;
+	using SeriennummerItem = belnetor.Shared.Data.SeriennummerItem;
+	using Lagerwirkung = belnetor.Shared.Lagerwirkung;
 	using System;
 	using System.Collections.Generic;
 	using System.Data;
@@ -46,6 +50,19 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 		HashSet<string> _fullPalettenInProcess;
 		readonly List<LagerplatzBuchungContainer> _korrekturLagerBuchungen;
 		ApplicationStateInfo _errors;
+
+		public PalettenManager(Mandant man, BehaviorConfig behaviorConfig, string mitarbeiterNummer = null, TrackingEventType? verursacherTyp = null,
+			string verursacherTypDetaliert = null, long? verursacherId = null, string verursacherMaschineId = null)
+			: base(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), man.Id, behaviorConfig,
+				PaletteDataFunctions.GetBetriebNummer(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), man.Id).ToString(),
+				mitarbeiterNummer ?? man.GetMitarbeiternummer(), DateFunctions.AppDate, verursacherTyp, verursacherTypDetaliert, verursacherId, verursacherMaschineId)
+		{
+			_man = man;
+			_vaterPalettenInProcess = new HashSet<string>();
+			_fullPalettenInProcess = new HashSet<string>();
+			_korrekturLagerBuchungen = new List<LagerplatzBuchungContainer>();
+			PalettenBewegungen = new List<PaletteBewegung>();
+		}
 
 		#region Properties
 
@@ -478,7 +495,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 			// When no year is given, it comes from the posting period of today's date.
 			DateTime buchungsDatum = DateTime.Now.Date;
 			if (belegjahr == 0)
-				belegjahr = ConversionHelper.ToInt16(_man.PeriodenManager.Perioden.Date2Periode(buchungsDatum).Jahr);
+				belegjahr = ConversionHelper.ToInt16(_man.PeriodenManager.Perioden.Date2Periode(buchungsDatum).Value / 1000);
 
 			return GetNewPalette(_man.MainDevice.RealConnection(), 
 				_man.MainDevice.RealTransaction(), 
@@ -503,7 +520,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 		{
 			DateTime buchungsDatumTime = DateTime.Now;
 			if (belegjahr == 0)
-				belegjahr = ConversionHelper.ToInt16(_man.PeriodenManager.Perioden.Date2Periode(buchungsDatumTime.Date).Jahr);
+				belegjahr = ConversionHelper.ToInt16(_man.PeriodenManager.Perioden.Date2Periode(buchungsDatumTime.Date).Value / 1000);
 			return CreatePalette(
 								_man.MainDevice.RealConnection(), 
 								_man.MainDevice.RealTransaction(), 

@@ -7,6 +7,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using belnetor.Sage100.Integration.Lager;
 using Renlarex.OfficeLine.Data;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.Core.Tools;
 using belnetor.Sage100.Integration.Logging;

@@ -5,8 +5,6 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Print;
 using belnetor.Shared.Data;
-using belnetor.Shared.DataExtensions;
-using belnetor.Shared.PreconditionService.Exceptions;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;

@@ -4,6 +4,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
+using BelegErfassungsart = Renlarex.OfficeLine.Wawi.Tools.Erfassungsart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 {

@@ -217,10 +217,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
                     continue;
                 }
 
-                if (item.ReservierungWirkung == ReservierungWirkung.Zugang)
+                if (item.ReservierungWirkung == ReservierungWirkung.Positiv)
                     list.Add(item.ToMengePositionItem());
 
-                if (item.ReservierungWirkung == ReservierungWirkung.Abgang)
+                if (item.ReservierungWirkung == ReservierungWirkung.Negativ)
                     list.Substract(item.ToMengePositionItem(), true);
             }
 

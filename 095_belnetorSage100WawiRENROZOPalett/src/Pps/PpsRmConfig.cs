@@ -9,7 +9,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
     {
         public bool EntnahmeOhneNveZulaessig { get; set; }
         public List<belnetor.Shared.FreigabeStatus> FreigabeStatus { get; set; }
-        public belnetor.RENROZO.PalettenEntnahmeMode PalettenEntnahmeMode { get; set; }
+        public belnetor.RENROZO.Paletten.PalettenEntnahmeMode PalettenEntnahmeMode { get; set; }
         public bool AllLager { get; set; }
     }
 }

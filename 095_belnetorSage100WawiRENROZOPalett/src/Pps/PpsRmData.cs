@@ -16,7 +16,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
             var config = new PpsRmConfig
             {
                 AllLager = ConversionHelper.ToString(man.PropertyManager.GetValue(250203960)).ToUpper() == "ALL",
-                PalettenEntnahmeMode = EnumConverter.Convert<belnetor.RENROZO.PalettenEntnahmeMode>(ConversionHelper.ToInt16(man.PropertyManager.GetValue(250203959))),
+                PalettenEntnahmeMode = EnumConverter.Convert<belnetor.RENROZO.Paletten.PalettenEntnahmeMode>(ConversionHelper.ToInt16(man.PropertyManager.GetValue(250203959))),
                 EntnahmeOhneNveZulaessig = ConversionHelper.ToBoolean(man.PropertyManager.GetValue(250203972)),
                 FreigabeStatus = new List<FreigabeStatus>()
             };

@@ -4,10 +4,12 @@ using belnetor.RENROZO.Paletten.Data;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
+using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Pps;
 using belnetor.Sage100.Integration.Reservierung.Items;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Helpers;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Shared;
@@ -16,7 +18,7 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
-using static belnetor.Sage100.Integration.Data.MandantExtensions;
+using static belnetor.Sage100.Integration.MandantExtensions;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
 {
@@ -305,7 +307,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
       foreach (belnetor.Sage100.Integration.Reservierung.Items.Reservierung resv in resvs)
       {
         if (!positionCollection.Contains(resv.PlatzID.ToString()))
-          ((Collection<LagerPosition>) positionCollection).Add(new LagerPosition()
+          positionCollection.Add(new LagerPosition()
           {
             PlatzHandle = resv.PlatzID ?? 0,
             Kurzbezeichnung = resv.PlatzID.ToString(),
@@ -367,7 +369,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
         return;
       if (!rm.Lagerplaetze.Any<LagerPosition>())
       {
-        ((Collection<LagerPosition>) rm.Lagerplaetze).Add(new LagerPosition()
+        rm.Lagerplaetze.Add(new LagerPosition()
         {
           PlatzHandle = rm.LagerplatzHandle,
           Kurzbezeichnung = LagerData.LagerplatzToKurzbezeichnung(this._man, rm.LagerplatzHandle),

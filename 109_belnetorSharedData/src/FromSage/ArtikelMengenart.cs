@@ -47,6 +47,8 @@ namespace belnetor.Shared.FromSage
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
         BasisMenge = Basismenge,
-        UZ = Lagermenge
+        UZ = Lagermenge,
+        // name of the pallet code (095): production feedback quantities are kept in the stock unit
+        Fertigung = Lagermenge
     }
 }

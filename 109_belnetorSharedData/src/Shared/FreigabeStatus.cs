@@ -27,7 +27,13 @@ namespace belnetor.Shared
         // the reservations (037) show this state as "S" beside the special release
         Retourniert = Sonderfreigabe,
         // a pallet without batches and serial numbers (026): the release does not apply
-        Unimportant = 6
+        Unimportant = 6,
+        // names of the pallet code (095): None is no status, Angehalten the held state, Geliefert a delivered and
+        // VorgemerktVerkauf a pallet earmarked for sale
+        None = Unbekannt,
+        Angehalten = Unbeprobt,
+        Geliefert = 7,
+        VorgemerktVerkauf = 8
     }
 
     /// <summary>

@@ -1,5 +1,7 @@
+using belnetor.Shared.FromSage;
 using System.Collections.Generic;
 using System.Linq;
+using Renlarex.Core.Data;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;

@@ -13,11 +13,11 @@ using belnetor.Shared.Data;
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten
 {
     /// <summary>
-    /// Full view of one shipping unit: the header from PaletteShortItem plus positions, references,
+    /// Full view of one shipping unit: the header from PaletteItem plus positions, references,
     /// movements, feedback, picking, child pallets and tracking. The lists are get-only and created
     /// in the constructor, so they are never null and are filled in place.
     /// </summary>
-    public class VersandeinheitMainContainer : PaletteShortItem
+    public class VersandeinheitMainContainer : PaletteItem
     {
         #region Private Fields
         private readonly ParameterBag _bag;

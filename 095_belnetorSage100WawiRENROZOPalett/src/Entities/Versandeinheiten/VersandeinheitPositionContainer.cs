@@ -1,3 +1,4 @@
+using belnetor.Shared.FromSage;
 using System;
 using System.Linq;
 using belnetor.RENROZO.Paletten;

@@ -7,6 +7,8 @@ namespace Renlarex.OfficeLine.Shared
     {
         public static decimal Round(decimal value, int decimals) => Math.Round(value, decimals, MidpointRounding.AwayFromZero);
         public static double Round(double value, int decimals) => Math.Round(value, decimals, MidpointRounding.AwayFromZero);
+        /// <summary>Without decimals given: to four places (as the VB pallet code 020 rounds the same figures).</summary>
+        public static decimal Round(decimal value) => Round(value, 4);
 
         /// <summary>Plain rounding, then type 1 rounds up and type 2 down by one step when the plain result is off
         /// in that direction.</summary>

@@ -31,5 +31,13 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Auftrag = Verkauf,
         Angebot = Verkauf,
         AbfAuftrag = Verkauf,
+        // names of the pallet code (095): sales and purchase captures, delivery (sales) and receipt (purchase),
+        // and a sales document taken over from picking
+        VerkaufAbf = Verkauf,
+        EinkaufAbf = Einkauf,
+        Eingangslieferungen = Einkauf,
+        Delivery = Verkauf,
+        Receipt = Einkauf,
+        VKUeberlieferung = 4010,
     }
 }

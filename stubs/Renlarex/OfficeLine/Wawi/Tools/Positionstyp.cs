@@ -46,6 +46,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Standardposition = Artikel,
         Kombinationsposition = Stkl,
         Vorlauf = 27,
-        Fremdartikelstueckliste = 28
+        Fremdartikelstueckliste = 28,
+        // name of the pallet code (095): the header line of a bill of materials
+        Stuecklistenheader = Stkl
     }
 }

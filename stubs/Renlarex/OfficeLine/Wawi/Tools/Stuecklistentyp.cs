@@ -27,6 +27,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Baukasten = Stueckliste,
         // names of the reservation handlers (042)
         LosgroesseErfassen = Stueckliste,
-        Variabel = Stueckliste
+        Variabel = Stueckliste,
+        // name of the pallet code (095): a bill whose components are delivered as lines of their own
+        StuecklistenreferenzBestandteile = StRzGeliefert
     }
 }
