@@ -15,6 +15,13 @@ namespace belnetor.RENROZO.Paletten
         public string Drucker { get; set; }
         public bool? DruckMitVorschau { get; set; }
         public string Bericht { get; set; }
+        // the sales position that caused the production order and its process; header lines of sender and recipient
+        public int? PpsVkVerursacherBelPosID { get; set; }
+        public int? PpsVkVerursacherVorID { get; set; }
+        public string AbsenderKopfzeile1 { get; set; }
+        public string AbsenderKopfzeile2 { get; set; }
+        public string EmpfaengerKopfzeile1 { get; set; }
+        public string EmpfaengerKopfzeile2 { get; set; }
 
         [SqlIgnoreProperty]
         public bool IstVaterPalette => ChildPaletten.Any();

@@ -5,8 +5,10 @@ namespace belnetor.RENROZO.Paletten
     /// <summary>
     /// Reference to one pallet position (Versandeinheit, Belegjahr, StID) with a quantity, its batches and serial numbers.
     /// </summary>
-    public class PalPosReferenceItem
+    public class PalPosReferenceItem : belnetor.Shared.Data.UserDefinedFieldEntityBase
     {
+        public override string UserDefinedFieldsClassName => "abaPalettePos";
+
         public short Mandant { get; set; }
         public long Versandeinheit { get; set; }
         public short Belegjahr { get; set; }
@@ -25,6 +27,17 @@ namespace belnetor.RENROZO.Paletten
             Chargen.Merge(menge.Chargen);
             Seriennummern = new PalettePosSeriennummerItemCollection();
             Seriennummern.Merge(menge.Seriennummern);
+        }
+
+        /// <summary>
+        /// Copy with its own quantity, batches, serial numbers and user-defined fields.
+        /// </summary>
+        public PalPosReferenceItem Clone()
+        {
+            var clone = (PalPosReferenceItem)MemberwiseClone();
+            clone.SetMenge(ToMengePosition());
+            clone.UserDefinedFields = UserDefinedFields.Clone();
+            return clone;
         }
 
         public virtual MengePositionItem ToMengePosition()

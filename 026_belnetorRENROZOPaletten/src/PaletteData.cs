@@ -101,6 +101,40 @@ namespace belnetor.RENROZO.Paletten
         /// <summary>
         /// Writes every master copy: pallet head, positions, batches, serial numbers, load carriers.
         /// </summary>
+        /// <summary>
+        /// Marks the pallet of the print item as printed now.
+        /// </summary>
+        public static void UpdateGedrucktDatum(IDbConnection conn, IDbTransaction trans, short manId, PaletteItem palette)
+        {
+            const string sql = "update abaPaletten set GedrucktDatum = @Datum where Mandant = @Mandant and Versandeinheit = @Versandeinheit and Belegjahr = @Belegjahr";
+            conn.Execute(sql, new { Datum = DateTime.Now, Mandant = manId, palette.Versandeinheit, palette.Belegjahr }, trans);
+        }
+
+        /// <summary>
+        /// The pallets holding the batch of the article variant; with nurInBestand only those in stock, with freigabeStatus
+        /// only those in one of the states, with sperrgruende only those locked for one of the reasons.
+        /// </summary>
+        public static IEnumerable<PaletteKey> GetPalettenWithCharge(IDbConnection conn, IDbTransaction trans, short manId, string artikelnummer, int auspraegungId,
+            string charge, bool nurInBestand, belnetor.Shared.FreigabeStatus[] freigabeStatus = null, int[] sperrgruende = null)
+        {
+            var sql = "select distinct p.Mandant, p.Versandeinheit, p.Belegjahr from abaPaletten p"
+                + " inner join abaPalettenPos pos on pos.Mandant = p.Mandant and pos.Versandeinheit = p.Versandeinheit and pos.Belegjahr = p.Belegjahr"
+                + " inner join abaPalettenPosChargen c on c.Mandant = pos.Mandant and c.Versandeinheit = pos.Versandeinheit and c.Belegjahr = pos.Belegjahr and c.StID = pos.StID"
+                + " where p.Mandant = @Mandant and pos.Artikelnummer = @Artikelnummer and pos.AuspraegungID = @AuspraegungID and c.Charge = @Charge";
+            if (nurInBestand)
+                sql += " and p.IstInBestand = -1";
+            if (freigabeStatus != null)
+                sql += " and p.FreigabeStatus in @FreigabeStatus";
+            if (sperrgruende != null)
+                sql += " and exists (select 1 from abaPalettenSperrgruende s where s.Mandant = p.Mandant and s.Versandeinheit = p.Versandeinheit"
+                    + " and s.Belegjahr = p.Belegjahr and s.IstGesperrt = -1 and s.Sperrgrund in @Sperrgruende)";
+            return conn.Query<PaletteKey>(sql, new
+            {
+                Mandant = manId, Artikelnummer = artikelnummer, AuspraegungID = auspraegungId, Charge = charge,
+                FreigabeStatus = freigabeStatus?.Select(f => (short)f).ToArray(), Sperrgruende = sperrgruende
+            }, trans).ToList();
+        }
+
         public void SaveStamm(IDbConnection conn, IDbTransaction trans)
         {
             foreach (var palette in _palettenStamm.Paletten)

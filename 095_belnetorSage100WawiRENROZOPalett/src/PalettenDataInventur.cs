@@ -82,7 +82,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
             var table = DataSchemaHelper.ObjectExists(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), "abaMdeIVLagerplaetze") ? "abaMdeIVLagerplaetze" : "KHKIVBelegePositionen"; // sonst alle Paletten (auch MDE Output) wegen "IVLagerplaetze"
             // A full inventory always joins on KHKIVBelegePositionen, whether or not the MDE table
             // exists.
-            if (inventurTyp == InventurTyp.Inventur) table = "KHKIVBelegePositionen"; // bei Inventur sind alle Plätze möglich
+            if (inventurTyp == InventurTyp.Stichtag) table = "KHKIVBelegePositionen"; // bei Inventur sind alle Plätze möglich
 
             var sb = new StringBuilder();
             sb.Append("SELECT DISTINCT abaIVPaletten.Versandeinheit, abaIVPaletten.BelegJahr");
@@ -99,7 +99,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
             sb.Append(" WHERE (abaIVPaletten.Mandant = @Mandant) AND ($table$.ZaehllisteID = @ZaehllisteID)");
             // Only pallets with IstInBestand = -1 are returned, in both queries.
             sb.Append("  AND (abaPaletten.IstInBestand = -1)");
-            if (inventurTyp == InventurTyp.ArtikelInventur)
+            if (inventurTyp == InventurTyp.Permanent)
             {
                 // For an article inventory, a pallet must also hold a nonzero quantity of an
                 // article and variant that is on the count list.
@@ -141,7 +141,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
             sb.Append("     AND (abaIVPaletten.BelegJahr = abaPaletten.BelegJahr)");
             sb.Append("     AND (abaIVPaletten.ZaehllisteID = $table$.ZaehllisteID)");
             sb.Append(" )");
-            if (inventurTyp == InventurTyp.ArtikelInventur)
+            if (inventurTyp == InventurTyp.Permanent)
             {
                 sb.Append(" AND EXISTS(");
                 sb.Append("  SELECT 1 FROM abaPalettenPos tPPos WITH (ReadUncommitted)");

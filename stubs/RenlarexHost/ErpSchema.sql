@@ -2859,3 +2859,6 @@ ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
 GO
+-- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
+ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
+GO

@@ -166,6 +166,7 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>The company's data set as the host names it: "database;company" (database = the SQLite file's name without extension).</summary>
         public string DatasetName => Path.GetFileNameWithoutExtension(ParentSession.DatabaseFile) + ";" + Id;
         public TranslationService TranslationService { get; } = new TranslationService();
+        public AdressManager AdressManager { get; } = new AdressManager();
 
         /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>
         public bool ExecuteGARRITIX2(GarritixDefinitionManager.GarritixListId listId, IGarritixContext context) => GarritixDefinitionManager.Fire(context);

@@ -92,6 +92,13 @@ namespace Renlarex.OfficeLine.Shared
             return item;
         }
         public ApplicationStateInfoItem AppendErrorWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Error);
+        /// <summary>With arguments: $1, $2, ... in the description stand for them.</summary>
+        public ApplicationStateInfoItem AppendErrorWithSource(int number, string description, string source, params object[] args)
+        {
+            for (var i = args.Length; i >= 1; i--)
+                description = description.Replace("$" + i, Convert.ToString(args[i - 1]));
+            return AppendErrorWithSource(number, description, source);
+        }
         public ApplicationStateInfoItem AppendWarning(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem AppendWarningWithSource(int number, string description, string source) => Append(number, description, source, ApplicationStateSeverity.Warning);
         public ApplicationStateInfoItem AppendInformation(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Information);

@@ -36,6 +36,7 @@ namespace Renlarex.Core.Tools
         public short PpsArbeitsplatzrueckmeldungenGesamtrueckmeldung { get => Get(IdPpsArbeitsplatzrueckmeldungenGesamtrueckmeldung, 0); set => _set[IdPpsArbeitsplatzrueckmeldungenGesamtrueckmeldung] = value; }
         public short PpsFFRueckmeldungenGesamtrueckmeldung { get => Get(IdPpsFFRueckmeldungenGesamtrueckmeldung, 0); set => _set[IdPpsFFRueckmeldungenGesamtrueckmeldung] = value; }
         public short PpsFaGemeinkostenZuschlagsArt { get => Get(IdPpsFaGemeinkostenZuschlagsArt, 0); set => _set[IdPpsFaGemeinkostenZuschlagsArt] = value; }
+        public short GetLagerwirtschaftLagerbestandNegativ(short defaultValue) => Get(IdLagerwirtschaftLagerbestandNegativ, defaultValue);
         public short GetPpsFaGemeinkostenZuschlagsArt() => Get(IdPpsFaGemeinkostenZuschlagsArt, 0);
         public short GetPpsFaGemeinkostenZuschlagsArt(short defaultValue) => Get(IdPpsFaGemeinkostenZuschlagsArt, defaultValue);
         public short PpsGesamtfertigMeldungBuchungsArt { get => Get(IdPpsGesamtfertigMeldungBuchungsArt, 0); set => _set[IdPpsGesamtfertigMeldungBuchungsArt] = value; }

@@ -5,5 +5,6 @@ namespace Renlarex.OfficeLine.Engine
     public class TranslationService
     {
         public string GetTranslation(string language, string text) => text;
+        public string GetTranslation(string language, string text, bool addMissing) => text;
     }
 }

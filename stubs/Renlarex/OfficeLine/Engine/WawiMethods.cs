@@ -21,6 +21,10 @@ namespace Renlarex.OfficeLine.Engine
         public string TrennzeichenBelegnummer => _man == null ? "-" : ConversionHelper.ToString(_man.PropertyManager.GetValue(59022) ?? "-");
 
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
+        /// <summary>With the document id (the host reads the document's number range by it): as above.</summary>
+        public string FormatBelegnummer(ref short belegjahr, ref int belegnummer, int belId) => FormatBelegnummer(ref belegjahr, ref belegnummer);
+        /// <summary>A purchase document's number, shown as the sales one.</summary>
+        public string FormatBelegnummerEK(short belegjahr, int belegnummer) => FormatBelegnummer(ref belegjahr, ref belegnummer);
 
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)

@@ -621,6 +621,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
         /// <summary>UserProperty(name) (VB): the value of a user field of the document.</summary>
         public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
+        /// <summary>The setter of the indexed UserProperty in the form the host's callers write it (095).</summary>
+        public void set_UserProperty(string name, object value) => UserProperty[name] = value;
         // read by the EDIFACT tools (013)
         public int A1AdressNummer { get; set; }
         public int AenderungsNummer { get; set; }

@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
 
         public short Mandant { get; set; }
         public int ZaehllisteID { get; set; }
+        /// <summary>The count list of the line, where a caller sets it.</summary>
+        public IVBelegeItem Parent { get; set; }
         public int Position { get; set; }
         public string Artikelnummer { get; set; }
         public string ArtikelnummerValue => Artikelnummer ?? string.Empty;

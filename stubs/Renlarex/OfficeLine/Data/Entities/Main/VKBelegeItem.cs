@@ -27,5 +27,29 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string StatusBearbeiter { get; set; }
         public int? Druckprozess { get; set; }
         public int DruckprozessValue => Druckprozess ?? 0;
+        // members the pallet labels (095) read: process, language, recipient and delivery address
+        public int VorID { get; set; }
+        public string SpracheValue => Sprache ?? string.Empty;
+        public string A0Empfaenger { get; set; }
+        public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
+        public string A0Matchcode { get; set; }
+        public string A0MatchcodeValue => A0Matchcode ?? string.Empty;
+        public int? A1AdressNr { get; set; }
+        public string A1Anrede { get; set; }
+        public string A1AnredeValue => A1Anrede ?? string.Empty;
+        public string A1Name1 { get; set; }
+        public string A1Name1Value => A1Name1 ?? string.Empty;
+        public string A1Name2 { get; set; }
+        public string A1Name2Value => A1Name2 ?? string.Empty;
+        public string A1Zusatz { get; set; }
+        public string A1ZusatzValue => A1Zusatz ?? string.Empty;
+        public string A1Strasse { get; set; }
+        public string A1StrasseValue => A1Strasse ?? string.Empty;
+        public string A1PLZ { get; set; }
+        public string A1PLZValue => A1PLZ ?? string.Empty;
+        public string A1Ort { get; set; }
+        public string A1OrtValue => A1Ort ?? string.Empty;
+        public string A1Land { get; set; }
+        public string A1LandValue => A1Land ?? string.Empty;
     }
 }
