@@ -715,3 +715,16 @@ CREATE TABLE abaIVPalettenLadungstraegerHistorie (
     [Timestamp] varbinary(8) NULL
 )
 GO
+-- Columns of LadungstraegerItem that 160's load-carrier table lacks
+ALTER TABLE abaLagerPalettenLadungstraeger ADD Volumen decimal(21,8) NULL
+GO
+ALTER TABLE abaLagerPalettenLadungstraeger ADD Raumgewicht decimal(21,8) NULL
+GO
+ALTER TABLE abaIVPalettenLadungstraeger ADD Volumen decimal(21,8) NULL
+GO
+ALTER TABLE abaIVPalettenLadungstraeger ADD Raumgewicht decimal(21,8) NULL
+GO
+ALTER TABLE abaIVPalettenLadungstraegerHistorie ADD Volumen decimal(21,8) NULL
+GO
+ALTER TABLE abaIVPalettenLadungstraegerHistorie ADD Raumgewicht decimal(21,8) NULL
+GO

@@ -1,0 +1,140 @@
+using System.Collections.Generic;
+using System.Linq;
+using belnetor.RENROZO.Paletten;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.RENROZO.Paletten;
+using belnetor.Shared;
+using belnetor.Shared.Data;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Xunit;
+
+namespace RenrozoPaletten.Tests
+{
+    public class PalettenJobTests
+    {
+        private static PaletteItem NeuePalette(Mandant man, PalettenManager pm, decimal menge)
+        {
+            var artikel = ArtikelData.Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), man.Id, "K-100");
+            return pm.CreatePalette(artikel, 0, new MengePositionItem { MengeBasis = menge, LagerPlatzId = 1 });
+        }
+
+        // RNZ-07, RNZ-09, RNZ-10: a new pallet of 24 pieces K-100 (12 per layer) gets an SSCC, one position, the article's
+        // load carriers (1 EURO per pallet, 1 ZW per layer), its weights, and Execute writes it with a tracking event.
+        [Fact]
+        public void PaletteAnlegen_SchreibtPositionLadungstraegerGewichteUndTracking()
+        {
+            var man = PalDatabase.Open();
+            var pm = new PalettenManager(man, new BehaviorConfig());
+            var pal = NeuePalette(man, pm, 24);
+            pm.Execute();
+
+            var dev = man.MainDevice;
+            var p = new { ve = pal.Versandeinheit, bj = pal.Belegjahr };
+            Assert.Equal(18, pal.Versandeinheit.ToString().Length);
+            Assert.Equal(24m, dev.ExecuteScalar<decimal>("select MengeBasis from abaPalettenPos where Versandeinheit = @ve and Belegjahr = @bj", p));
+            Assert.Equal(1, dev.ExecuteScalar<int>("select Anzahl from abaPalettenLadungstraeger where Versandeinheit = @ve and Belegjahr = @bj and Ladungstraeger = 'EURO'", p));
+            Assert.Equal(2, dev.ExecuteScalar<int>("select Anzahl from abaPalettenLadungstraeger where Versandeinheit = @ve and Belegjahr = @bj and Ladungstraeger = 'ZW'", p));
+            // net 24 x 0.5, gross 24 x 0.55 + 25 (EURO) + 2 x 0.5 (ZW)
+            Assert.Equal(12m, dev.ExecuteScalar<decimal>("select Nettogewicht from abaPaletten where Versandeinheit = @ve and Belegjahr = @bj", p));
+            Assert.Equal(39.2m, dev.ExecuteScalar<decimal>("select Bruttogewicht from abaPaletten where Versandeinheit = @ve and Belegjahr = @bj", p));
+            Assert.Equal((int)TrackingEventType.Create, dev.ExecuteScalar<int>(
+                "select e.EventTyp from abaTrackingEvent e join abaTrackingPaletten t on t.TrackingID = e.TrackingID where t.Versandeinheit = @ve and t.Belegjahr = @bj", p));
+        }
+
+        // RNZ-39: the SSCC-96 RFID code of a pallet id from the company prefix (4012345: partition 5), decoded again;
+        // a code of the wrong length is refused with error 4 naming it.
+        [Fact]
+        public void Rfid_Sscc96_ErzeugenUndLesen()
+        {
+            var man = PalDatabase.Open();
+            man.MainDevice.Execute("INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203946, 0, 1, 'RFID Präfix', '4012345', '*')", null);
+            var rfid = new RFID();
+            var code = rfid.GetRFID_SSCC96(man, 101);
+            Assert.Equal(28, code.Length);
+            Assert.StartsWith("4925" + "4012345", code);
+
+            string header = null, filter = null, partition = null, prefix = null, serial = null, rest = null;
+            rfid.ParseRFID_SSCC96(code, ref header, ref filter, ref partition, ref prefix, ref serial, ref rest);
+            Assert.Equal("4012345", prefix);
+            Assert.Equal("5", partition);
+
+            var errors = new ApplicationStateInfo();
+            rfid.ParseRFID_SSCC96("4925401", ref header, ref filter, ref partition, ref prefix, ref serial, ref rest, errors);
+            Assert.Contains(errors, e => e.Number == 4 && e.Description.Contains("4925401"));
+        }
+
+        // RNZ-36: the pallets of a stock posting are kept beside it (BuchungsID) and read back whole; a count list's pallets
+        // move to the history tables when the count is taken over.
+        [Fact]
+        public void PalettenKopien_LagerbuchungUndInventur()
+        {
+            var man = PalDatabase.Open();
+            var conn = man.MainDevice.RealConnection();
+            var trans = man.MainDevice.RealTransaction();
+            var pal = new PaletteData().Get(conn, trans, 1, 340123450000001014, 2026);
+
+            PaletteDataLager.Insert(conn, trans, 1, 77, new[] { pal });
+            var kopie = PaletteDataLager.Get(conn, trans, 1, 77).Single();
+            Assert.Equal(pal.CollectionKey, kopie.CollectionKey);
+            Assert.Equal("C1", kopie.Positionen.Single().Chargen.Single().Charge);
+            Assert.Equal("EURO", kopie.LadungstraegerCol.Single().Ladungstraeger);
+            Assert.True(kopie.IsIdentical(pal));
+            PaletteDataLager.Delete(conn, trans, 1, 77);
+            Assert.Empty(PaletteDataLager.Get(conn, trans, 1, 77));
+
+            PaletteDataInventur.Insert(conn, trans, 1, 5, 1, new[] { pal });
+            PaletteDataInventur.ArchiveIVPaletten(conn, trans, 1, 5);
+            Assert.Empty(PaletteDataInventur.Get(conn, trans, 1, 5, 1));
+            Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargenHistorie where ZaehllisteID = 5 and Position = 1 and Charge = 'C1'", null));
+        }
+
+        // RNZ-37: the automatic load carriers of a document add up over its pallets; a delivered carrier entered again
+        // replaces the earlier entry.
+        [Fact]
+        public void Ladungstraeger_AutomatischSummiertUndLieferungErsetzt()
+        {
+            var man = PalDatabase.Open();
+            var pal = new PaletteData().Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), 1, 340123450000001014, 2026);
+            var container = new LadungstraegerContainer();
+            container.RefreshLadungstraegerAuto(new[] { pal, pal.Clone(true) });
+            Assert.Equal(2, container.LtAuto.Single().Anzahl);
+            Assert.Equal(LadungstraegerVerursacher.Automatisch, container.LtAuto.Single().Verursacher);
+
+            var lt = pal.LadungstraegerCol.Single().Clone();
+            lt.Anzahl = 3;
+            container.LtLief.Merge(lt);
+            var lt2 = lt.Clone();
+            lt2.Anzahl = 5;
+            container.LtLief.Merge(lt2);
+            Assert.Equal(5, container.LtLief.Single().Anzahl);
+            Assert.Equal(2, container.GetAll().Count());
+        }
+
+        // Rules the bookings rest on: merging copies of a pallet adds up quantities by position; collections merge or
+        // replace by key and extract; a pallet taken into a father is his child until removed.
+        [Fact]
+        public void PalettenSammlung_MergeExtractUndVaterPalette()
+        {
+            var man = PalDatabase.Open();
+            var data = new PaletteData();
+            var a = data.Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), 1, 340123450000001014, 2026);
+            var b = data.Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), 1, 340123450000001021, 2026);
+
+            var col = new PaletteItemCollection { a.Clone(true) };
+            col.Merge(a.Clone(true), true);
+            Assert.Equal(80m, col.Single().Positionen.Single().MengeBasis);
+            col.Merge(a.Clone(true), false);
+            Assert.Equal(40m, col.Single().Positionen.Single().MengeBasis);
+            Assert.False(col.IsIdentical(new PaletteItemCollection { b }));
+            Assert.Same(col.Single(), col.Extract(a));
+            Assert.Empty(col);
+
+            b.SetVaterPalette(a);
+            Assert.Equal(a.Versandeinheit, b.VaterVersandeinheit);
+            Assert.True(a.ChildPaletten.Contains(b.CollectionKey));
+            b.RemoveFromVater();
+            Assert.Null(b.VaterVersandeinheit);
+        }
+    }
+}
