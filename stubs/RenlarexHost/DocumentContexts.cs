@@ -154,6 +154,29 @@ namespace RenlarexHost
                 case L.PelriroUebergabeVk:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
+                // the additional costs' document events (184): before save, archive save, after save/delete
+                case L.BelegBeforeSave:
+                case L.BelegVorsystemBeforeSave:
+                    return new GarritixContextBelegBeforeSave(man, id, beleg);
+                case L.BelegSaveArchiv:
+                case L.BelegVorsystemSaveArchiv:
+                    return new GarritixContextBelegSaveArchiv(man, id, beleg);
+                case L.BelegAfterSave:
+                case L.BelegVorsystemAfterSave:
+                    return new GarritixContextBelegProxyAfterSave(man, id, beleg);
+                case L.BelegAfterDelete:
+                case L.BelegVorsystemAfterDelete:
+                    return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
+                case L.BelegToBelegContainer:
+                case L.BelegToBelegProxyContainer:
+                    PrintContainer = container;
+                    return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
+                case L.BelegContainerToBeleg:
+                case L.BelegProxyContainerToBeleg:
+                    return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
+                case L.BelegServiceBeforeServiceCall:
+                case L.BelegServiceBeforeServiceCall_V711:
+                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }

@@ -2858,6 +2858,79 @@ GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungVerkauf smallint NULL
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_ReservierungPps smallint NULL
+-- 050/161 (batch costs): the batch's key "article::variant::batch" the batch-cost statements join on
+ALTER TABLE ELBELORChargen ADD abaArtikelCharge varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+-- 104/105/008 belnetor.Sage100.Wawi.VerpackVerordnung: the batches of document positions under their ELBELOR names, internal position total
+GO
+CREATE VIEW ELBELORVKBelegePositionenChargen AS SELECT * FROM KHKVKBelegePositionenChargen
+GO
+CREATE VIEW ELBELOREKBelegePositionenChargen AS SELECT * FROM KHKEKBelegePositionenChargen
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD GesamtpreisInternEW decimal(21,8) NULL
+GO
+-- 060/061/028 Etikettierung (labels): the label report/printer per user and mode, the gross-price flag of accounts,
+-- customer article numbers and texts, the demand originator of a production order, the language of an address,
+-- the labelling flag of stock movement types and the label report/printer of document types
+CREATE TABLE USysabaUser (
+    Mandant smallint NOT NULL,
+    UserName varchar(255) NOT NULL,
+    Bearbeitungsart smallint NOT NULL,
+    BerichtName varchar(255) NULL,
+    DruckerName varchar(255) NULL
+)
+GO
+ALTER TABLE ELBELORKontokorrent ADD Preiskennzeichen smallint NULL
+GO
+ALTER TABLE ELBELORArtikelKunden ADD Referenznummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelKunden ADD Bezeichnung1 varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelKunden ADD Bezeichnung2 varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsFaBelege ADD VerursacherID int NULL
+GO
+ALTER TABLE ELBELORAdressen ADD Sprache varchar(255) NULL
+GO
+ALTER TABLE ELBELORLagerbewegungsarten ADD USER_MitEtikettierung smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_EtikettBericht varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettBericht varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_EtikettPreis smallint NULL
+GO
+ALTER TABLE ELBELORAdressen ADD USER_KundeVKPreis varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertHinweis varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertMEProHundert varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionME varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionMenge decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORArtikelVarianten ADD USER_NaehrwertPortionMengeNks smallint NULL
+GO
+CREATE TABLE ELBELORVKBelegePositionenLager (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    PlatzID int NOT NULL,
+    Menge decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    LagerbuchungID int NULL,
+    PRIMARY KEY (Mandant, BelPosID, PlatzID)
+)
 GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL

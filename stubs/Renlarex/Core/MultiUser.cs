@@ -14,9 +14,12 @@ namespace Renlarex.Core.MultiUser
         Wait = 3,
         NoWait = 4,
         UseIt = 5,
+        NonBlocking = NoWait,
         Write = Exclusive,
         LockWait = Wait,
-        SingleUserAccess = Exclusive
+        SingleUserAccess = Exclusive,
+        /// <summary>Exclusive; a second holder fails at once.</summary>
+        ExclusiveWithoutWait = 6
     }
 
     public class Semaphore : IDisposable
@@ -43,6 +46,9 @@ namespace Renlarex.Core.MultiUser
         public bool Disposed { get; private set; }
         internal int _ownerId;
         internal string LockUserName;
+
+        /// <summary>Gives the semaphore back (as Dispose).</summary>
+        public void Release() => Dispose();
 
         public void Dispose()
         {

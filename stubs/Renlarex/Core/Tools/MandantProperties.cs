@@ -74,6 +74,9 @@ namespace Renlarex.Core.Tools
         public const int IdSprache = 59020;
         /// <summary>The company's language (property 59020); without a row, "D".</summary>
         public string Sprache => ConversionHelper.ToString(_manager.GetValue(IdSprache) ?? "D");
+        public const int IdBenutzernameBuchungenWarenwirtschaft = 59021;
+        /// <summary>The user name under which merchandise postings are booked (default: the session's user).</summary>
+        public string BenutzernameBuchungenWarenwirtschaft => _manager.GetValue(IdBenutzernameBuchungenWarenwirtschaft)?.ToString() ?? "sa";
 
         public short GetInt16(int id) => Get(id, 0);
 

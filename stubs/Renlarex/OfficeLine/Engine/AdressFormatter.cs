@@ -1,16 +1,23 @@
-// Stand-in for the Renlarex host: formats a postal address (AdressManager.AdressFormatter). The stand-in knows one
-// layout for every format number: the non-empty name lines and the street, then "country-postcode town", one per line.
-using System;
+// Stand-in for the Renlarex host: the address formatter (AdressManager.AdressFormatter). It lays an address out as
+// the host's German layout does: name lines, street or PO box, postcode and town, the country last when given.
+using System.Collections.Generic;
 using System.Linq;
 
 namespace Renlarex.OfficeLine.Engine
 {
     public class AdressFormatter
     {
-        public string Format(short format, string anrede, string name1, string name2, string zusatz, string strasse, string land, string plz, string ort)
+        /// <summary>The address as lines joined by a line break; empty parts are left out.</summary>
+        public string Format(short lines, string anrede, string name1, string name2, string name3, string zusatz, string strasse,
+                             string land, string plz, string ort, bool mitLand)
         {
-            var ortZeile = string.Join(" ", new[] { string.Join("-", new[] { land, plz }.Where(s => !string.IsNullOrWhiteSpace(s))), ort }.Where(s => !string.IsNullOrWhiteSpace(s)));
-            return string.Join(Environment.NewLine, new[] { anrede, name1, name2, zusatz, strasse, ortZeile }.Where(s => !string.IsNullOrWhiteSpace(s)));
+            var parts = new List<string> { anrede, name1, name2, name3, zusatz, strasse, ((plz ?? "") + " " + (ort ?? "")).Trim() };
+            if (mitLand) parts.Add(land);
+            return string.Join("\r\n", parts.Where(p => !string.IsNullOrWhiteSpace(p)));
         }
+
+        /// <summary>The form without a third name line (the pallet labels, 095); the country is shown when given.</summary>
+        public string Format(short lines, string anrede, string name1, string name2, string zusatz, string strasse, string land, string plz, string ort) =>
+            Format(lines, anrede, name1, name2, null, zusatz, strasse, land, plz, ort, !string.IsNullOrWhiteSpace(land));
     }
 }

@@ -1,9 +1,12 @@
-// Stand-in for the Renlarex host: the company's address services (Mandant.AdressManager), of which the callers use the
-// formatter of postal addresses.
+// Stand-in for the Renlarex host: the company's address manager (Mandant.AdressManager) with its address formatter.
 namespace Renlarex.OfficeLine.Engine
 {
     public class AdressManager
     {
-        public AdressFormatter AdressFormatter { get; } = new AdressFormatter();
+        private readonly Mandant _mandant;
+
+        public AdressManager(Mandant mandant) { _mandant = mandant; }
+
+        public AdressFormatter AdressFormatter => new AdressFormatter();
     }
 }

@@ -178,6 +178,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
+        /// <summary>Nothing to free: the stand-in document holds no open resources.</summary>
+        public void Dispose() { }
         /// <summary>Saved positions removed from the document (deleted on save).</summary>
         public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();
@@ -289,6 +291,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         Artikelnummer = Get<string>(r, "Artikelnummer"),
                         AuspraegungsHandle = Get<int>(r, "AuspraegungID"),
                         Bezeichnung1 = Get<string>(r, "Bezeichnung1"),
+                        Langtext = Get<string>(r, "Langtext"),
+                        Dimensionstext = Get(r, "Dimensionstext", string.Empty),
+                        AuspraegungText = Get<string>(r, "AuspraegungText"),
+                        SollEinzelpreis = Get<decimal>(r, "SollEinzelpreis"),
                         Mengeneinheit = Get<string>(r, "Mengeneinheit"),
                         Menge = Get<decimal>(r, "Menge"),
                         MengeBasis = Get<decimal>(r, "MengeBasis"),

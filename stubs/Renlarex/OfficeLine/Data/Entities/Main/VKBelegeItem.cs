@@ -27,14 +27,18 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string StatusBearbeiter { get; set; }
         public int? Druckprozess { get; set; }
         public int DruckprozessValue => Druckprozess ?? 0;
-        // members the pallet labels (095) read: process, language, recipient and delivery address
-        public int VorID { get; set; }
-        public string SpracheValue => Sprache ?? string.Empty;
+        // 060 (labels): recipient and addresses of the document
         public string A0Empfaenger { get; set; }
         public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
         public string A0Matchcode { get; set; }
-        public string A0MatchcodeValue => A0Matchcode ?? string.Empty;
+        public int? A0AdressNr { get; set; }
+        public int A0AdressNrValue => A0AdressNr ?? 0;
         public int? A1AdressNr { get; set; }
+        public int A1AdressNrValue => A1AdressNr ?? 0;
+        public string SpracheValue => Sprache ?? string.Empty;
+        // the pallet labels (095): process, recipient's matchcode and delivery address
+        public int VorID { get; set; }
+        public string A0MatchcodeValue => A0Matchcode ?? string.Empty;
         public string A1Anrede { get; set; }
         public string A1AnredeValue => A1Anrede ?? string.Empty;
         public string A1Name1 { get; set; }
