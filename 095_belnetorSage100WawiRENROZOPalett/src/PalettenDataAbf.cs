@@ -5,6 +5,7 @@ using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Data;
 using Dapper;
+using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;

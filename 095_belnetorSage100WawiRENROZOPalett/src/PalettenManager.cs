@@ -13,6 +13,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 	using belnetor.Sage100.Integration.Reservierung;
 	using belnetor.Shared;
 	using belnetor.Shared.Data;
+	using Renlarex.Core.Data;
 	using Renlarex.Core.Tools;
 	using Renlarex.OfficeLine.Data;
 	using Renlarex.OfficeLine.Data.Entities.Main;

@@ -5,6 +5,7 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Print;
 using belnetor.Shared.Data;
+using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
