@@ -42,6 +42,25 @@ namespace RenrozoPaletten.Tests
                 "select e.EventTyp from abaTrackingEvent e join abaTrackingPaletten t on t.TrackingID = e.TrackingID where t.Versandeinheit = @ve and t.Belegjahr = @bj", p));
         }
 
+        // RNZ-07, RNZ-08: 10 of the 40 pieces of batch C1 are split off the pallet in stock onto a new pallet (picking
+        // into a pallet); Execute writes both pallets with their batch quantities.
+        [Fact]
+        public void PaletteSplitten_NeuePaletteMitChargeUndRestAufQuelle()
+        {
+            var man = PalDatabase.Open();
+            var pm = new PalettenManager(man, new BehaviorConfig());
+            var quelle = pm.GetPalettePosStamm(340123450000001014, 2026, 1);
+            var menge = new MengePositionItem { MengeBasis = 10, LagerPlatzId = 1 };
+            menge.Chargen.Add(new ChargePositionItem { Charge = "C1", Menge = 10 });
+            var ziel = pm.SplitPalette(quelle, menge);
+            pm.Execute();
+
+            var dev = man.MainDevice;
+            Assert.NotEqual(340123450000001014, ziel.Versandeinheit);
+            Assert.Equal(10m, dev.ExecuteScalar<decimal>("select Menge from abaPalettenPosChargen where Versandeinheit = @ve and Charge = 'C1'", new { ve = ziel.Versandeinheit }));
+            Assert.Equal(30m, dev.ExecuteScalar<decimal>("select MengeBasis from abaPalettenPos where Versandeinheit = 340123450000001014 and StID = 1", null));
+        }
+
         // RNZ-39: the SSCC-96 RFID code of a pallet id from the company prefix (4012345: partition 5), decoded again;
         // a code of the wrong length is refused with error 4 naming it.
         [Fact]
