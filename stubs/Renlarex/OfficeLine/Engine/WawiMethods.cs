@@ -25,6 +25,8 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>A purchase document's number, shown as the sales one.</summary>
         public string FormatBelegnummerEK(short belegjahr, int belegnummer) => FormatBelegnummer(ref belegjahr, ref belegnummer);
 
+        public string GetArtikelVariantenText(int auspraegungId) => GetArtikelVariantenText(auspraegungId, default(ArtikelVariantenTextType), null);
+
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)
         {
