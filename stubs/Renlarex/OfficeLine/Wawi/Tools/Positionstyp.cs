@@ -40,6 +40,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Lieferartikel = Artikel,
         Frei = 22,
         Ressource = 23,
+        // names of the account-article rules (056)
+        Textposition = Textinformation,
+        Belegposition_Text = Textinformation,
         // names of the reservation capture (043): article (material), wage (working time) and service positions
         Material = Artikel,
         Arbeitszeit = Lohn,
