@@ -27,8 +27,6 @@ namespace Renlarex.OfficeLine.Engine
 
         public string GetArtikelVariantenText(int auspraegungId) => GetArtikelVariantenText(auspraegungId, default(ArtikelVariantenTextType), null);
 
-        public string GetArtikelVariantenText(int auspraegungId) => GetArtikelVariantenText(auspraegungId, default(ArtikelVariantenTextType), null);
-
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)
         {
