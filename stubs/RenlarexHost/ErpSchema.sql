@@ -3096,3 +3096,6 @@ CREATE TABLE USysSecurityPermissions (
     Description varchar(255) NULL
 )
 GO
+-- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
+ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
+GO

@@ -32,7 +32,13 @@ namespace belnetor.Shared
         GESPERRT = Gesperrt,
         BEPROBUNG = Unbeprobt,
         FREIGEGEBEN = Freigegeben,
-        SONDERFREIGABE = Sonderfreigabe
+        SONDERFREIGABE = Sonderfreigabe,
+        // names of the pallet code (095): None is no status, Angehalten the held state, Geliefert a delivered and
+        // VorgemerktVerkauf a pallet earmarked for sale
+        None = Unbekannt,
+        Angehalten = Unbeprobt,
+        Geliefert = 7,
+        VorgemerktVerkauf = 8
     }
 
     /// <summary>

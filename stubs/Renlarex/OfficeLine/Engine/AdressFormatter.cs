@@ -18,6 +18,10 @@ namespace Renlarex.OfficeLine.Engine
             return string.Join("\r\n", parts.Where(p => !string.IsNullOrWhiteSpace(p)));
         }
 
+        /// <summary>The form without a third name line (the pallet labels, 095); the country is shown when given.</summary>
+        public string Format(short lines, string anrede, string name1, string name2, string zusatz, string strasse, string land, string plz, string ort) =>
+            Format(lines, anrede, name1, name2, null, zusatz, strasse, land, plz, ort, !string.IsNullOrWhiteSpace(land));
+
         /// <summary>An address row of ELBELORAdressen (Name1, Name2, addition, street, postcode and town, the country when
         /// <paramref name="mitLand"/>), one line each.</summary>
         public string Format(short formatType, AdressenItem adresse, bool mitLand)

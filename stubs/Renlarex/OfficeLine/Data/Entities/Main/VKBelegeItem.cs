@@ -48,5 +48,24 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public DateTime StatusDatumValue => StatusDatum ?? DateTime.MinValue;
         public string Rechnungsempfaenger { get; set; }
         public string RechnungsempfaengerValue => Rechnungsempfaenger ?? string.Empty;
+        // the pallet labels (095): process, recipient's matchcode and delivery address
+        public int VorID { get; set; }
+        public string A0MatchcodeValue => A0Matchcode ?? string.Empty;
+        public string A1Anrede { get; set; }
+        public string A1AnredeValue => A1Anrede ?? string.Empty;
+        public string A1Name1 { get; set; }
+        public string A1Name1Value => A1Name1 ?? string.Empty;
+        public string A1Name2 { get; set; }
+        public string A1Name2Value => A1Name2 ?? string.Empty;
+        public string A1Zusatz { get; set; }
+        public string A1ZusatzValue => A1Zusatz ?? string.Empty;
+        public string A1Strasse { get; set; }
+        public string A1StrasseValue => A1Strasse ?? string.Empty;
+        public string A1PLZ { get; set; }
+        public string A1PLZValue => A1PLZ ?? string.Empty;
+        public string A1Ort { get; set; }
+        public string A1OrtValue => A1Ort ?? string.Empty;
+        public string A1Land { get; set; }
+        public string A1LandValue => A1Land ?? string.Empty;
     }
 }
