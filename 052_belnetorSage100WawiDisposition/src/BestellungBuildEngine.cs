@@ -242,11 +242,11 @@ namespace belnetor.Sage100.Wawi.Disposition
 				if (beleg.IstRavStammdatenBelegart())
 					einzelpreis = item.RAVEinzelpreis.GetValueOrDefault();
 
-				if (belegPosition.Mengenart == Renlarex.OfficeLine.Engine.ArtikelMengenart.Basismenge)
+				if (belegPosition.Mengenart == Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Basismenge)
 				{
 					belegPosition.Einzelpreis = einzelpreis;
 				}
-				else if (belegPosition.Mengenart == Renlarex.OfficeLine.Engine.ArtikelMengenart.Einkaufsmenge)
+				else if (belegPosition.Mengenart == Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Einkaufsmenge)
 				{
 					belegPosition.Einzelpreis = einzelpreisEkMe;
 				}

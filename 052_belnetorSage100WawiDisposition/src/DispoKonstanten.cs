@@ -40,7 +40,13 @@ namespace belnetor.Sage100.Wawi.Disposition
                 Unknown = 0,
                 ErweiterteBestelldisposition = 86,
                 ErweiterteBestelldispositionPps = 98,
-                DispositionRahmenvertrag = 5
+                DispositionRahmenvertrag = 5,
+                // names the RealTimeData plug-in (053) uses for the same licences
+                RPW_Dispo = ErweiterteBestelldisposition,
+                Disposition = ErweiterteBestelldisposition,
+                Einkaufsbeleg = ErweiterteBestelldisposition,
+                ProduktionsauftraegeErstellen = ErweiterteBestelldispositionPps,
+                Rahmenvertrag = DispositionRahmenvertrag
             }
 
             /// <summary>

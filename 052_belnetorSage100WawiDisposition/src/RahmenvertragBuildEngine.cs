@@ -1,5 +1,6 @@
 using belnetor.Disposition;
 using belnetor.Sage100.Integration;
+using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Rahmenvertrag;
 using belnetor.Sage100.Wawi.Disposition;
 using belnetor.Shared;

@@ -1,4 +1,3 @@
-using belnetor.Sage100.Wawi.Module.Helpers;
 
 namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
 {

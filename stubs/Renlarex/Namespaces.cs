@@ -373,3 +373,4 @@ namespace Renlarex.Shared.ServiceModel.CoreBase { internal static class Namespac
 namespace Renlarex.Shared.Services { internal static class NamespaceMarker { } }
 namespace Renlarex.Shared.Utilities { internal static class NamespaceMarker { } }
 namespace Renlarex.OfficeLine.Data.Entities.File { internal static class NamespaceMarker { } }
+namespace Renlarex.OfficeLine.Shared.Controller.Types.UserDefinedField { internal static class NamespaceMarker { } }

@@ -23,7 +23,7 @@ namespace belnetor.Sage100.Integration.Standort.Data
     {
         public string Artikelnummer { get; set; }
         public int AuspraegungID { get; set; }
-        public int PlatzID { get; set; }
+        public int? PlatzID { get; set; }
     }
 
     /// <summary>

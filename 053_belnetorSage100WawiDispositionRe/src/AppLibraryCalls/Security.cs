@@ -6,7 +6,6 @@ using Renlarex.OfficeLine.Shared;
 using System;
 using System.Linq;
 using belnetor.Sage100.Wawi.Disposition.Helpers;
-using belnetor.Sage100.Wawi.Module.Helpers;
 
 namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.AppLibraryCalls
 {

@@ -11,7 +11,6 @@ using Renlarex.Shared.RealTimeData.Core;
 using Renlarex.Shared.RealTimeData.Core.Provider;
 using System.Collections.Generic;
 using System.Linq;
-using belnetor.Sage100.Integration.Data.Extensions;
 using Renlarex.OfficeLine.Data;
 using Renlarex.Core.Data;
 using System.Collections;

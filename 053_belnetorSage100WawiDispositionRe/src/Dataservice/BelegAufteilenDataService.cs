@@ -7,7 +7,6 @@ using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 using belnetor.Sage100.Wawi.Disposition.RealTimeData.DataContainers;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Informationen;
 
 namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Dataservice
 {

@@ -26,8 +26,8 @@ public class DispoArtikelStatBenutzerMarkGeaendert : MacroProcessBase
 
   protected override NamedParameters Execute(
     NamedParameters parameters,
-    out bool cancel,
-    out string cancelMessage)
+    ref bool cancel,
+    ref string cancelMessage)
   {
     try
     {

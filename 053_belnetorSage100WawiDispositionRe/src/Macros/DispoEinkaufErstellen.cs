@@ -20,8 +20,8 @@ public class DispoEinkaufErstellen : MacroProcessBase
 
   protected override NamedParameters Execute(
     NamedParameters parameters,
-    out bool cancel,
-    out string cancelMessage)
+    ref bool cancel,
+    ref string cancelMessage)
   {
     try
     {

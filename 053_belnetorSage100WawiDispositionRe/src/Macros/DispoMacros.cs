@@ -12,9 +12,8 @@ using Renlarex.Shared.RealTimeData.Common.Enumerations;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Settings;
 using belnetor.Sage100.Wawi.Disposition.Helpers;
-using DispoKonstanten = belnetor.Sage100.Wawi.Disposition.Konstanten;
+using Konstanten = belnetor.Sage100.Wawi.Disposition.DispoKonstanten;
 
 namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
 {

@@ -1,6 +1,5 @@
 using System;
 using belnetor.Sage100.Wawi.Disposition.BusinessProcess;
-using belnetor.Sage100.Wawi.Disposition.ViewModels;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;

@@ -1,5 +1,4 @@
 using System;
-using belnetor.Sage100.Wawi.Disposition.ViewModels;
 using belnetor.Sage100.Wawi.Disposition.BusinessProcess;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;

@@ -14,8 +14,8 @@ public class DispoStammdatenUpdate : MacroProcessBase
 
   protected override NamedParameters Execute(
     NamedParameters parameters,
-    out bool cancel,
-    out string cancelMessage)
+    ref bool cancel,
+    ref string cancelMessage)
   {
     try
     {

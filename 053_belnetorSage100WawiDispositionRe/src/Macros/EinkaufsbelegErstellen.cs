@@ -19,8 +19,8 @@ public class EinkaufsbelegErstellen : MacroProcessBase
 
   protected override NamedParameters Execute(
     NamedParameters parameters,
-    out bool cancel,
-    out string cancelMessage)
+    ref bool cancel,
+    ref string cancelMessage)
   {
     try
     {

@@ -1,7 +1,5 @@
 using belnetor.Disposition;
 using belnetor.Sage100.Wawi.Disposition.Helpers;
-using belnetor.Sage100.Wawi.Disposition.RealTimeData.Extensions;
-using belnetor.Sage100.Wawi.Disposition.RealTimeData.Helpers;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.ControlCenter.Shared;

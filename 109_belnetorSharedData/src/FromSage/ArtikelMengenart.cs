@@ -39,6 +39,10 @@ namespace belnetor.Shared.FromSage
         Lagermaßeinheit = Lagermenge,
         Nichts = Undefined,
         Artikelmengeart_Unbekannt = Undefined,
-        Artikelmengeart_Verpackungseinheit = Verpackungsmenge
+        Artikelmengeart_Verpackungseinheit = Verpackungsmenge,
+        // names of the disposition engines (052): production orders count in the stock unit, framework
+        // contracts in the sales unit
+        Fertigung = Lagermenge,
+        RahmenVK = Verkaufsmenge
     }
 }

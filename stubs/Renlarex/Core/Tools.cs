@@ -8,6 +8,16 @@ namespace Renlarex.Core.Tools
     {
         public static bool IsNullValue(object value) => value == null || value is DBNull;
 
+        /// <summary>HTML text as RTF: the tags dropped, line breaks as \par, in a plain RTF frame.</summary>
+        public static string HtmlToRtf(string html)
+        {
+            if (string.IsNullOrEmpty(html)) return string.Empty;
+            var text = System.Text.RegularExpressions.Regex.Replace(html, @"<br\s*/?>|</p>", "\n", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+            text = System.Net.WebUtility.HtmlDecode(System.Text.RegularExpressions.Regex.Replace(text, "<[^>]+>", string.Empty)).Trim('\n');
+            text = text.Replace("\\", "\\\\").Replace("{", "\\{").Replace("}", "\\}").Replace("\n", "\\par ");
+            return "{\\rtf1\\ansi " + text + "}";
+        }
+
         private static bool IsEmpty(object value) => IsNullValue(value) || (value is string s && s.Trim().Length == 0);
 
         public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);
@@ -29,7 +39,7 @@ namespace Renlarex.Core.Tools
 
         public static short ToInt16(object value) => IsEmpty(value) ? (short)0 : (value is bool b ? (short)(b ? -1 : 0) : Convert.ToInt16(ToNumber(value), CultureInfo.InvariantCulture));
         public static short ToShort(object value) => ToInt16(value);
-        public static int ToInt32(object value) => IsEmpty(value) ? 0 : (value is bool b ? (b ? -1 : 0) : Convert.ToInt32(ToNumber(value), CultureInfo.InvariantCulture));
+        public static int ToInt32(object value) => IsEmpty(value) ? 0 : (value is bool b ? (b ? -1 : 0) : value is DateTime dt ? (int)dt.ToOADate() : Convert.ToInt32(ToNumber(value), CultureInfo.InvariantCulture));
         public static long ToInt64(object value) => IsEmpty(value) ? 0 : Convert.ToInt64(ToNumber(value), CultureInfo.InvariantCulture);
         public static byte ToByte(object value) => IsEmpty(value) ? (byte)0 : Convert.ToByte(ToNumber(value), CultureInfo.InvariantCulture);
         public static decimal ToDecimal(object value) => IsEmpty(value) ? 0m : Convert.ToDecimal(ToNumber(value), CultureInfo.InvariantCulture);

@@ -99,6 +99,9 @@ namespace Renlarex.OfficeLine.Data
         /// <summary>
         /// Next number ("TAN") of a counter, kept per counter name and company in the host table USysTan.
         /// </summary>
+        /// <summary>Saves an entity item read or created through Entities (its own Save).</summary>
+        public bool Save(Renlarex.OfficeLine.Data.Entities.EntityItem item) => item.Save();
+
         public int GetTan(string name, short manId, int count = 1) => GetTan(GenericConnection.Connection, GenericConnection.Transaction, name, manId, count);
 
         public static int GetTan(IDbConnection conn, IDbTransaction trans, string name, short manId, int count = 1)

@@ -20,5 +20,7 @@ namespace Renlarex.Core.Tools
         public static short ToDBBoolean(this object value) => ConversionHelper.ToDBBoolean(value);
         public static decimal ToDecimal(this string value) => ConversionHelper.ToDecimal(value);
         public static System.DateTime ToDateTime(this string value) => ConversionHelper.ToDateTime(value);
+        public static System.DateTime ToDateTime(this object value) => ConversionHelper.ToDateTime(value);
+        public static byte ToByte(this object value) => ConversionHelper.ToByte(value);
     }
 }

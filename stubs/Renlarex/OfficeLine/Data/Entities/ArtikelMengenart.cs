@@ -30,6 +30,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         Artikelmengeart_Verpackungseinheit = Verpackungsmengenart,
         // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
         Basis = Basismengenart,
-        Handel = Handelsmengenart
+        Handel = Handelsmengenart,
+        // purchase quantity kind of purchase positions (052)
+        Einkaufsmenge = 4
     }
 }

@@ -49,6 +49,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        /// <summary>Values the caller carries with the order (the host keeps them, nothing reads them).</summary>
+        public ParameterBag Bag { get; set; }
+        /// <summary>Check the capacity load when scheduling (the stand-in schedules without capacities).</summary>
+        public bool KapazitaetsBelegungPruefen { get; set; }
 
         public void Initialize()
         {

@@ -8,6 +8,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
 {
     public static class BelegFunctions
     {
+        /// <summary>A plain text as HTML: encoded, line breaks as &lt;br&gt;, in a &lt;p&gt; element.</summary>
+        public static string AddHtmlTagToString(string text)
+            => string.IsNullOrEmpty(text) ? string.Empty : "<p>" + System.Net.WebUtility.HtmlEncode(text).Replace("\r\n", "<br>").Replace("\n", "<br>") + "</p>";
+
         public static bool DeletePelriroBeleg(Mandant man, Erfassungsart erfassungsart, int belId, int fibuHandle, int wareneinsatz, int warenbestand,
             int verrechneteAnzahlung, int verrechneteAnzahlungOhneLeistung, int varOhneLeistungFremdwaehrung, bool silent)
         {

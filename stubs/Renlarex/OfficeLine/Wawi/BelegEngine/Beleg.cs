@@ -26,6 +26,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class BelegDataServiceTransfer
     {
         public bool IstBearbeitbar { get; set; }
+        public DateTime RAVVertragsbeginn { get; set; }
+        public DateTime RAVVertragsende { get; set; }
+        public bool RAVUeberbuchbar { get; set; }
         public int AnzZubehoerLoeschen { get; set; }
         public int AnzTextposLoeschen { get; set; }
         public int VKUrsprungsHandleGeloescht { get; set; }
@@ -159,6 +162,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>The document type is a framework-contract (RAV) type; the stand-in knows none.</summary>
         public bool IstRavBelegart() => false;
         public bool IstVorverkaufsbeleg { get; set; }
+        /// <summary>The document type holds framework-contract master data (RAV); the stand-in knows none.</summary>
+        public bool IstRavStammdatenBelegart() => false;
+
+        /// <summary>The delivery address (A1) from the address with this number.</summary>
+        public void SetLieferadresse(int adresse)
+        {
+            A1AdressNummer = adresse;
+            var item = Mandant.MainDevice.Entities.Adressen.GetItem(adresse, Mandant.Id);
+            if (item != null) A1Name1 = item.Name1 ?? string.Empty;
+        }
         public int VKUrsprungsHandleTemporaer { get; set; }
 
         /// <summary>A new temporary origin handle (negative, below every one in the document) in VKUrsprungsHandleTemporaer;

@@ -46,6 +46,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Langtext { get; set; }
         public string LangtextHtml { get; set; }
         public string LangtextRtf { get; set; }
+        public string DimensionstextHtml { get; set; }
+        public string DimensionstextRtf { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
@@ -75,6 +77,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal GesamtpreisInternEW => Gesamtpreis;
         public DateTime Liefertermin { get; set; }
         public int Lieferwoche { get; set; }
+        /// <summary>The delivery week as loaded (set without recomputing the date).</summary>
+        public int LieferwocheLoad { get => Lieferwoche; set => Lieferwoche = value; }
         public bool IstErledigt { get; set; }
         public bool HatLagerfuehrung { get; set; } = true;
         public decimal GleichgewichtsstatistikGeliefert { get; set; }
@@ -114,6 +118,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void RefreshStatusmengen() { }
 
         /// <summary>Books the whole quantity on the one stock place.</summary>
+        /// <summary>A bin that may be unset (none: 0).</summary>
+        public void SetLagerplatz(int? platzHandle, string kurzbezeichnung) => SetLagerplatz(platzHandle ?? 0, kurzbezeichnung);
+
         public void SetLagerplatz(int platzHandle, string kurzbezeichnung)
             => Lagerplatz = new LagerPositionCollection { new LagerPosition { PlatzHandle = platzHandle, Kurzbezeichnung = kurzbezeichnung, Menge = Menge, MengeBasis = MengeBasis } };
 

@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         VK = Verkauf,
         EK = Einkauf,
         Bestellung = Einkauf,
+        /// <summary>Filed order (purchase documents, 052).</summary>
+        AblageBestellung = Einkauf,
         eaLieferscheinVK = Verkauf,
         ErfBelegVK = Verkauf,
         Einkaufsbeleg = Einkauf,

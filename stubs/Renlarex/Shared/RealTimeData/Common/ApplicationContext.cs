@@ -5,5 +5,7 @@ namespace Renlarex.Shared.RealTimeData.Common
     {
         /// <summary>The caller is an old (non data service) client.</summary>
         public bool IsLegacyClient { get; set; }
+        /// <summary>The name of the part (screen element) the call comes from.</summary>
+        public string PartContext { get; set; }
     }
 }

@@ -25,5 +25,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short PreiseinheitVKValue => PreiseinheitVK ?? 1;
         /// <summary>Decimals of the article's prices (the company default of 2; 255 = none set).</summary>
         public short DezimalstellenPreis { get; set; } = 2;
+        public bool IstRabattfaehig { get; set; }
+        public bool IstVerkaufsartikel { get; set; }
     }
 }

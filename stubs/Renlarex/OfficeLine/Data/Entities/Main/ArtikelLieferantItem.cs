@@ -21,5 +21,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short? Wiederbeschaffungszeit { get; set; }
         public decimal? Einzelpreis { get; set; }
         public decimal? Rabattsatz { get; set; }
+        public decimal UmrechnungsfaktorEKValue => UmrechnungsfaktorEK ?? 0m;
+        public short PreiseinheitEKValue => PreiseinheitEK ?? 0;
     }
 }

@@ -15,5 +15,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? Bestellwoche { get; set; }
         public bool Gebindefaktor { get; set; }
         public bool Mindestbestellmenge { get; set; }
+        public DateTime DispoterminValue => Dispotermin ?? DateTime.MinValue;
+        public int DispowocheValue => Dispowoche ?? 0;
+        public DateTime BestellterminValue => Bestelltermin ?? DateTime.MinValue;
+        public int BestellwocheValue => Bestellwoche ?? 0;
     }
 }

@@ -22,6 +22,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             _keys = keyColumns;
         }
 
+        /// <summary>The device of the company (its Save writes an item).</summary>
+        public GenericDevice Adapter => _device;
+
         public TItem GetItem(params object[] keyValues)
         {
             // a trailing bool is the host's read-uncommitted flag

@@ -7,6 +7,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
     {
         public string Kto { get; set; }
         public short Mandant { get; set; }
+        public string Matchcode { get; set; }
         public int? Adresse { get; set; }
         public bool IstGesperrt { get; set; }
         public short? Besteuerung { get; set; }

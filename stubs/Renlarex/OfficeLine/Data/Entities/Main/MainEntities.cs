@@ -23,8 +23,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
-            Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Mandant", "Stapelkennung");
-            DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "Mandant", "ID");
+            Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Stapelkennung", "Stapeltyp", "Mandant");
+            DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "ID", "Mandant");
+            Mandanten = new EntityTable<MandantenItem>(device, "ELBELORMandanten", "Mandant", "Eigenschaft", "Jahr", "PartnerId");
             VKBelegeStuecklisten = new VKBelegeStuecklistenTable(device);
             USysSecurityUser = new EntityTable<USysSecurityUserItem>(device, "USysSecurityUser", "UserName");
             VariantenAnzeigeTexte = new EntityTable<VariantenAnzeigeTexteItem>(device, "ELBELORVariantenAnzeigeTexte", "AuspraegungID", "Mandant");
@@ -54,6 +55,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
+        public EntityTable<MandantenItem> Mandanten { get; }
         public VKBelegeStuecklistenTable VKBelegeStuecklisten { get; }
         public EntityTable<USysSecurityUserItem> USysSecurityUser { get; }
         public EntityTable<MandantenPeriodenItem> MandantenPerioden { get; }

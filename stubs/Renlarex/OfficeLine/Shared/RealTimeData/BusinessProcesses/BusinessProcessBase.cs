@@ -3,6 +3,7 @@
 // exception of a step becomes the result's error. The host runner (stubs/RenlarexHost) lists the derived processes.
 using System;
 using Renlarex.OfficeLine.Engine;
+using Renlarex.Shared.RealTimeData.Core;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common;
 

@@ -2,7 +2,7 @@
 using System;
 using Renlarex.Shared.RealTimeData.Common;
 
-namespace Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses
+namespace Renlarex.Shared.RealTimeData.Core
 {
     public class BusinessProcessResult : RowSet
     {
