@@ -2749,3 +2749,7 @@ ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint 
 GO
 ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
 GO
+-- 052 053 Disposition: the location of a planning stack
+GO
+ALTER TABLE ELBELORDispoStapel ADD USER_Standort varchar(255) NULL
+GO

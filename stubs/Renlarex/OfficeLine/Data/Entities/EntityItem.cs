@@ -24,6 +24,10 @@ namespace Renlarex.OfficeLine.Data.Entities
             Device = device;
             Table = table;
             Keys = keys;
+            // the table's user-defined fields are there (empty) on a new item as on a read one
+            foreach (var column in TableColumns(device.GenericConnection, table))
+                if (column.StartsWith("USER_", StringComparison.OrdinalIgnoreCase) && UserDefinedFields[column] == null)
+                    UserDefinedFields.Add(new UserDefinedField(column, column, 0, false, null, true, null));
         }
 
         internal static IEnumerable<PropertyInfo> Columns(Type t) => t.GetProperties(BindingFlags.Public | BindingFlags.Instance)

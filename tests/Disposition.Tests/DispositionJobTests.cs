@@ -1,0 +1,97 @@
+using System;
+using System.Linq;
+using belnetor.Disposition;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.Disposition;
+using Dapper;
+using Renlarex.OfficeLine.Shared;
+using Xunit;
+
+namespace Disposition.Tests
+{
+    public class DispositionJobTests
+    {
+        private static ParameterBag StapelBag(string stapel, bool gebinde, bool mindest)
+        {
+            var bag = new ParameterBag();
+            bag.StringValues["Dispostapel"] = stapel;
+            bag.ObjectValues["Termin"] = new DateTime(2027, 1, 13);
+            bag.ShortValues["GebindeFaktor"] = (short)(gebinde ? -1 : 0);
+            bag.ShortValues["MindestBestellMenge"] = (short)(mindest ? -1 : 0);
+            return bag;
+        }
+
+        // DISPO-03: the user's changed planning row becomes a line of a new planning stack (quantity in purchase units,
+        // pack size, supplier price), the row is reset and the run's result is written.
+        [Fact]
+        public void DispoStapelBuildEngine_CreatesStackLine()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var engine = new DispoStapelBuildEngine();
+                engine.Init(man, 1, new DateTime(2027, 1, 13), 2027);
+                engine.Prepare(StapelBag("", true, true));
+                engine.Execute();
+
+                Assert.True(engine.Errors.IsEmpty(), string.Join("; ", engine.Errors.Select(e => e.ToString())));
+                var conn = man.MainDevice.RealConnection();
+                var stapel = conn.QuerySingle<string>("select Stapelkennung from ELBELORDispoStapel where Mandant = 1");
+                var pos = conn.QuerySingle("select Lieferant, Menge, MengeBasis, Einzelpreis, Gesamtpreis, MengeEKEinheit from ELBELORDispoStapelPositionen where Mandant = 1 and Stapelkennung = @stapel", new { stapel });
+                Assert.Equal("L-100", (string)pos.Lieferant);
+                Assert.Equal("Sack", (string)pos.MengeEKEinheit);
+                Assert.Equal(6m, Convert.ToDecimal(pos.Menge));        // 130 kg = 5.2 sacks, up to whole packs of 2
+                Assert.Equal(150m, Convert.ToDecimal(pos.MengeBasis));
+                Assert.Equal(75m, Convert.ToDecimal(pos.Gesamtpreis));
+                Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Mandant = 1"));
+                var result = conn.QuerySingle("select DispoTyp, HauptId, SessionId from abaDisDisponierenResult where Mandant = 1");
+                Assert.Equal((long)DisponierenResultTyp.Dispostapel, (long)result.DispoTyp);
+                Assert.Equal(stapel, (string)result.HauptId);
+                Assert.Equal(1L, (long)result.SessionId);
+            }
+        }
+    
+        // DISPO-01: the planning engine's stock (003 DisBestandManager on the company's articles and settings): usable
+        // stock per article and location = stock - blocked + open framework quantity - safety stock.
+        [Fact]
+        public void DisBestandManager_UsableStock()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                var config = new MandantConfig();
+                var manager = new DisBestandManager(config);
+                manager.Init(conn, null, man.Id, DisArtikelData.Get(conn, null, man.Id));
+                var mehl = manager.Bestaende["d-100:0:ohne"];
+                var loaded = manager.BestaendeLoaded["d-100:0:ohne"];
+                Assert.Equal(175m, loaded.BestandBasis);
+                Assert.Equal(125m, mehl.BestandBasis);                 // 175 - 50 safety stock
+                Assert.Equal(0m, mehl.SicherheitsMenge.GetValueOrDefault());
+                Assert.Equal(3, mehl.Chargen.Count);                   // M-01, M-02 and the open framework quantity
+                Assert.Equal(40m, manager.Bestaende["d-200:0:ohne"].BestandBasis);
+            }
+        }
+    
+        // DISPO-03 rules: the stack engine needs its parameters; a failure while writing is reported (error 25020) and
+        // rolls the lines and the planning rows back.
+        [Fact]
+        public void DispoStapelBuildEngine_ParametersAndRollback()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var engine = new DispoStapelBuildEngine();
+                engine.Init(man, 1, new DateTime(2027, 1, 13), 2027);
+                var bag = StapelBag("", false, false);
+                bag.RemoveParameter("Termin");
+                Assert.Equal("Termin", Assert.Throws<ArgumentException>(() => engine.Prepare(bag)).Message);
+
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("drop table abaDisDisponierenResult");
+                engine.Prepare(StapelBag("S-1", false, false));
+                engine.Execute();
+                Assert.Equal(25020, engine.Errors.Errors.Single().Number);
+                Assert.Equal(0, conn.QuerySingle<int>("select count(*) from ELBELORDispoStapelPositionen"));
+                Assert.Equal(130m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Mandant = 1"));
+            }
+        }
+    }
+}

@@ -1,0 +1,33 @@
+using System;
+using System.Linq;
+using System.Threading;
+using belnetor.GeplanteAufgaben.Extensibility;
+using belnetor.Sage100.Integration.Data;
+using Dapper;
+using Xunit;
+
+namespace Disposition.Tests
+{
+    public class TaskJobTests
+    {
+        // TASK-03: the scheduled data preparation (005 DispositionDispoJob -> 003 DisModel.Execute) logs its start and
+        // runs up to the code's own check when it bulk-copies abaDisArtikel: the stand-in connection is no SqlConnection.
+        [Fact]
+        public void DispositionDispoJob_RunsUpToBulkCopyCheck()
+        {
+            var catalog = new TaskHandlerCatalog();
+            catalog.Add(typeof(belnetor.GeplanteAufgaben.Disposition.DisModel).Assembly);
+            Assert.NotNull(catalog["DispositionDispoJob"]);
+            using (var man = DispoDatabase.Open())
+            {
+                var ex = Record.Exception(() => catalog.Run("DispositionDispoJob", "IndexReorganize:=0", man, man.Id,
+                    man.MainDevice.ConnectionAdoNet.RealConnection, CancellationToken.None, null));
+                var conn = man.MainDevice.RealConnection();
+                Assert.IsType<NotSupportedException>(ex);
+                Assert.Equal("Only SqlConnection Supported", ex.Message);
+                Assert.Equal(new[] { "Start", "Fehler" },
+                    conn.Query<string>("select Status from abaGeplanteAufgabenLog where TaskKey = 'DispositionDispoJob' order by ID"));
+            }
+        }
+    }
+}
