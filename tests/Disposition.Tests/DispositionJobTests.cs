@@ -93,5 +93,34 @@ namespace Disposition.Tests
                 Assert.Equal(130m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Mandant = 1"));
             }
         }
+    
+        // DISPO-02: the user's changed planning row becomes a purchase order to its supplier (052 BestellungBuildEngine).
+        [Fact]
+        public void BestellungBuildEngine_CreatesPurchaseOrder()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var engine = new BestellungBuildEngine();
+                engine.Init(man, 1, new DateTime(2027, 1, 13), 2027);
+                var bag = new ParameterBag();
+                bag.StringValues["Belegkennzeichen"] = "EBB";
+                bag.StringValues["Formular"] = "Bestellung";
+                engine.Prepare(bag);
+                engine.Execute();
+
+                Assert.True(engine.Errors.IsEmpty(), string.Join("; ", engine.Errors.Select(e => e.Description)));
+                var conn = man.MainDevice.RealConnection();
+                var beleg = conn.QuerySingle("select BelID, Belegkennzeichen, A0Empfaenger from KHKEKBelege where Mandant = 1");
+                Assert.Equal("EBB", (string)beleg.Belegkennzeichen);
+                Assert.Equal("L-100", (string)beleg.A0Empfaenger);
+                var pos = conn.QuerySingle("select Artikelnummer, MengeBasis, Liefertermin from KHKEKBelegePositionen where Mandant = 1 and BelID = @BelID", new { BelID = (long)beleg.BelID });
+                Assert.Equal("D-100", (string)pos.Artikelnummer);
+                Assert.Equal(130m, Convert.ToDecimal(pos.MengeBasis));
+                var result = conn.QuerySingle("select DispoTyp, HauptId from abaDisDisponierenResult where Mandant = 1");
+                Assert.Equal((long)DisponierenResultTyp.Bestellung, (long)result.DispoTyp);
+                Assert.Equal(beleg.BelID.ToString(), (string)result.HauptId);
+                Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Mandant = 1"));
+            }
+        }
     }
 }

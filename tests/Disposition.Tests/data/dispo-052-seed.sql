@@ -14,6 +14,15 @@ GO
 DELETE FROM abaDisArtikelStatistikBenutzer WHERE Mandant = 1
 GO
 INSERT INTO abaDisArtikelStatistikBenutzer (ConnId, Mandant, Artikelnummer, AuspraegungID, Standort, Benutzer, Disponieren, DisponierenRahmen,
-                                            Lieferant, Liefertermin, UmrechnungsfaktorEK, PreiseinheitEK, Rabatt, EinzelpreisBasisME, IstGeaendert, Bearbeitet) VALUES
- (1, 1, 'D-100', 0, 'ohne', 'sa', 130, 0, 'L-100', '2027-01-20', 25, 1, 0, 0.5, -1, 0)
+                                            Lieferant, Liefertermin, UmrechnungsfaktorEK, PreiseinheitEK, Rabatt, EinzelpreisBasisME, EinzelpreisEKME, IstGeaendert, Bearbeitet) VALUES
+ (1, 1, 'D-100', 0, 'ohne', 'sa', 130, 0, 'L-100', '2027-01-20', 25, 1, 0, 0.5, 12.5, -1, 0)
+GO
+DELETE FROM abaStandorte WHERE Mandant = 1 AND Standort = 'ohne'
+GO
+INSERT INTO abaStandorte (Mandant, Standort, AdresseWarenempfaenger, DefaultKunde, ModusRetrogradBuchen) VALUES (1, 'ohne', NULL, NULL, 0)
+GO
+DELETE FROM ELBELOREKBelegarten WHERE Kennzeichen = 'EBB'
+GO
+INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, Projekt, GG, GGBestellt, GGBestelltWirkung, GGGeliefert, GGGeliefertWirkung, Lagerbuchung, LagerbuchungWirkung, FibuUebergabe)
+VALUES ('EBB', 'Bestellung', 0, 1, -1, 1, 0, 0, 0, 0, 0)
 GO

@@ -70,12 +70,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
     public class Beleg
     {
+        /// <summary>The document is edited through the data service (the host's private flag; 052 sets it by reflection).</summary>
+        private bool _isDataService;
+
         public Beleg(Mandant mandant, Erfassungsart erfassungsart) : this(mandant, erfassungsart, false) { }
         public Beleg(Mandant mandant, Erfassungsart erfassungsart, bool mitDataService)
         {
             Mandant = mandant;
             Erfassungsart = erfassungsart;
             MitDataService = mitDataService;
+            _isDataService = mitDataService;
             Positionen = new BelegPositionCollection(this);
             Belegdatum = DateTime.Today;
         }
@@ -489,6 +493,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Belegdatum = belegdatum;
             Belegjahr = belegjahr;
             Periode = belegdatum.Year * 1000 + belegdatum.Month;
+            // a new document has the user-defined fields of its table (empty)
+            foreach (var column in Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(Mandant.MainDevice.GenericConnection, Table))
+                if (column.StartsWith("USER_", StringComparison.OrdinalIgnoreCase) && UserProperties[column] == null)
+                    UserProperties.Add(new Renlarex.OfficeLine.Engine.UserDefinedField(column, column, 0, false, null, true, null));
         }
 
         /// <summary>Sets the account (ELBELORKontokorrent); false with an error when it does not exist.</summary>
