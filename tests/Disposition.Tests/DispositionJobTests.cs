@@ -122,5 +122,22 @@ namespace Disposition.Tests
                 Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Mandant = 1"));
             }
         }
+    
+        // DISPO-16: the planning licence is read through the licence library (190), which refuses every licence here:
+        // GetLicense gives no full version and reports the refusal; a licence id of no planning app is not supported.
+        [Fact]
+        public void SecurityHelper_LicenceRefused()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var errors = new ApplicationStateInfo();
+                var licence = belnetor.Sage100.Wawi.Disposition.Helpers.SecurityHelper.GetLicense(man,
+                    DispoKonstanten.Security.SecurityApps.ErweiterteBestelldisposition, true, errors);
+                Assert.False(licence != null && licence.bIstVollversion);
+                Assert.True(errors.NumberOfErrors > 0);
+                Assert.Throws<NotSupportedException>(() => belnetor.Sage100.Wawi.Disposition.Helpers.SecurityHelper.LicenseValid(man,
+                    DispoKonstanten.Security.SecurityApps.Unknown, true, new ApplicationStateInfo()));
+            }
+        }
     }
 }
