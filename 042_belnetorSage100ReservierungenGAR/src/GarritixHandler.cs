@@ -179,7 +179,7 @@ namespace belnetor.Sage100.Reservierungen.GARRITIX
                      // order's reservations marked with istGeloescht set to true; otherwise the
                      // undelete leaves them unchanged.
                      if (ConversionHelper.ToBoolean(ctx.Mandant.PropertyManager.GetValue(250209316)))
-                        ReservierungDataPpsFa.UpdateGeloescht(ctx.Mandant, ctx.Beleg.BelegHandle, 0, istGeloescht: true);
+                        ReservierungDataPpsFa.UpdateGeloescht(ctx.Mandant, ctx.Beleg.BelegHandle, 0, true);
 
                      return true;
                   }
@@ -187,7 +187,7 @@ namespace belnetor.Sage100.Reservierungen.GARRITIX
                // Fertigungsmaterialeinlastung
                case UC.FaZuMaterialeinlastungStart:
                   {
-                     var ctx = (context as Fa.GarritixContextParameterBag) ?? throw new ArgumentException("ctx");
+                     var ctx = (context as Rm.GarritixContextParameterBag) ?? throw new ArgumentException("ctx");
                      // Material loading expects the production order under "FABeleg" in the
                      // parameter bag; with the as-cast, a missing or wrongly typed value is passed
                      // on as null.
@@ -398,7 +398,7 @@ namespace belnetor.Sage100.Reservierungen.GARRITIX
             var mandant = ctx.Mandant;
             var beleg = ctx.Beleg;
 
-            BelegHelperAbf.BelegLoad(mandant, beleg);
+            ReservierungDataAbf.Load(mandant, beleg);
 
             return true;
          }

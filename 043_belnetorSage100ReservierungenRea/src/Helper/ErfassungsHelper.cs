@@ -1,14 +1,12 @@
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Telrirel;
-using belnetor.Sage100.Integration.ArtikelSets;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Erfassungen.VorgangspositionId;
 using belnetor.Sage100.Integration.Reservierung.Const;
-using belnetor.Sage100.Integration.Reservierung.Const.Enums;
+using static belnetor.Sage100.Integration.Reservierung.Const.Enums;
 using belnetor.Sage100.Integration.Reservierung.Data;
 using belnetor.Sage100.Integration.Reservierung.Helper;
 using belnetor.Sage100.Integration.Reservierung.Items;
-using belnetor.Sage100.Integration.Tools;
+using static belnetor.Sage100.Integration.Tools;
 using belnetor.Shared.Data;
 using belnetor.Shared.Data.Data;
 using Renlarex.Core.Tools;
@@ -22,9 +20,12 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using Renlarex.Core.Data;
+using ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart;
 
 namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
 {
+    using DataSchemaHelper = belnetor.Shared.Data.Data.DataSchemaHelper;
     /// <summary>
     /// Static helpers for order entry that keep stock reservations in the line's GARRITIX properties and
     /// write them to the database. A line of type Variante is not reserved itself; its leaf
@@ -83,7 +84,7 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
                 pos.GARRITIXProperties.DecimalValues["abaReservierungMengeVorPosOffen"] = mengeBasisAuftrag.ToDecimal();
                 // A line that is not saved yet has no handle, so the new handle is used for the
                 // lookup instead.
-                var vorgaengerPositionen = AbfVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
+                var vorgaengerPositionen = TelrirelVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
                 if (vorgaengerPositionen != null && vorgaengerPositionen.Any())
                 {
                     // Only the first predecessor line counts. Example: ordered 100, delivered 60,
@@ -221,7 +222,7 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.Helper
                     // Component fields overwrite the line-level fields with the same names.
                     // Afterwards the dialog shows values for the selected component.
                     pos.GARRITIXProperties.DecimalValues["abaReservierungMengeVorPosOffen"] = stueck.MengeBasis.ToDecimal();
-                    var vorgaengerPositionen = AbfVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
+                    var vorgaengerPositionen = TelrirelVorgangData.GetVorgangPositionsByVorPosId(mandant, beleg.Erfassungsart, pos.VorgangspositionsHandle > 0 ? pos.VorgangspositionsHandle : pos.VorgangspositionsHandleNew);
                     if (vorgaengerPositionen != null && vorgaengerPositionen.Any())
                     {
                         var diff = vorgaengerPositionen.FirstOrDefault().GGBestellt - vorgaengerPositionen.FirstOrDefault().GGGeliefert;

@@ -43,6 +43,14 @@ namespace belnetor.Shared.FromSage
         // names of the disposition engines (052): production orders count in the stock unit, framework
         // contracts in the sales unit
         Fertigung = Lagermenge,
-        RahmenVK = Verkaufsmenge
+        RahmenVK = Verkaufsmenge,
+        // names of the reservations (037), which keep their quantities in the stock unit
+        Standard = Lagermenge,
+        Erfassung = Lagermenge,
+        LagerVKPreis = Lagermenge,
+        Lagerplaetze = Lagermenge,
+        Versand = Lagermenge,
+        BasisMenge = Basismenge,
+        UZ = Lagermenge
     }
 }

@@ -69,6 +69,7 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
+        public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
     }
@@ -77,6 +78,7 @@ namespace Renlarex.Shared.RealTimeData.Common
     {
         /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
+        public NamedParameter FromName(string name) => TryGetItem(name);
 
         public void SetParameter(string name, object value)
         {

@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Data.Entities
     {
         Basismengenart = 0,
         Handelsmengenart = 1,
+        // a quantity entered in the sales (trade) unit
+        Menge = Handelsmengenart,
         Verpackungsmengenart = 2,
         Lagermengenart = 3,
         // names the EDIFACT tools (013) use
@@ -32,6 +34,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         Basis = Basismengenart,
         Handel = Handelsmengenart,
         // purchase quantity kind of purchase positions (052)
-        Einkaufsmenge = 4
+        Einkaufsmenge = 4,
+        // the sales unit as the reservation capture (043) names it
+        VK = Handelsmengenart
     }
 }

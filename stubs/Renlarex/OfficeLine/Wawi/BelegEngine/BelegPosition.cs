@@ -37,6 +37,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Beleg Parent { get; internal set; }
         public int Handle { get; set; }
         public int HandleNew => Handle;
+        /// <summary>The document's handle (also before its first save).</summary>
+        public int BelegHandleNew => Parent?.Handle ?? 0;
+        /// <summary>The position's key in the collection, the same before and after the save gives it a handle.</summary>
+        public string CollectionKeyWithoutNewHandle => CollectionKey;
+        public string AuspraegungText { get; set; }
         public int HandleReferenz { get; set; }
         public string Positionsnummer { get; set; }
         public Positionstyp Positionstyp { get; set; } = Positionstyp.Artikel;
@@ -48,6 +53,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string LangtextRtf { get; set; }
         public string DimensionstextHtml { get; set; }
         public string DimensionstextRtf { get; set; }
+        public bool LangtextIstRichtext { get; set; }
+        /// <summary>The article's match code.</summary>
+        public string Matchcode { get; set; }
         public ZubehoerKennung VKZubehoerKennung { get; set; }
         public string VKZubehoertext { get; set; }
         public string VKZubehoertextHtml { get; set; }
@@ -91,6 +99,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RahmenvertragPosHandleLoad { get; set; }
         public Stuecklistentyp Stuecklistentyp { get; set; }
         public BelegStuecklisteCollection Stueckliste { get; set; } = new BelegStuecklisteCollection();
+        /// <summary>The parts list as the position was loaded.</summary>
+        public BelegStuecklisteCollection StuecklistenLoad { get; set; } = new BelegStuecklisteCollection();
         /// <summary>Elements removed from the bill of materials since the last save.</summary>
         public BelegStuecklisteCollection StuecklisteDeleted { get; set; } = new BelegStuecklisteCollection();
         public BelegPositionDataServiceTransfer DataServiceTransfer { get; } = new BelegPositionDataServiceTransfer();
@@ -155,7 +165,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             RahmenvertragPositionsHandle = rahmenvertragHandle;
             return true;
         }
-        public ParameterBag GARRITIXProperties { get; } = new ParameterBag();
+        public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 
         public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
@@ -175,6 +185,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 return false;
             }
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
+            Matchcode = man.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", where);
             LoadArtikelEinheiten();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
             return true;

@@ -17,6 +17,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         LagerpositionBiotechnologie = 8,
         // names of the document control (048)
         Normal = Artikel,
+        Standard = Artikel,
+        Standardposition = Artikel,
         Freitext = 9,
         Lohn = 10,
         // further kinds the conditions code (066) names
@@ -33,6 +35,18 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Stueckliste = Stkl,
         // names of the packaging regulation (104)
         Endsummenartikel = 20,
-        TauschgeraetLagerfaehig = 21
+        TauschgeraetLagerfaehig = 21,
+        // names of the reservations (037): delivered article, free article, resource of a production order
+        Lieferartikel = Artikel,
+        Frei = 22,
+        Ressource = 23,
+        // names of the reservation capture (043): article (material), wage (working time) and service positions
+        Material = Artikel,
+        Arbeitszeit = Lohn,
+        Serviceposition = Serviceartikel,
+        // names of the reservation handlers (042)
+        Kombinationsposition = Stkl,
+        Vorlauf = 27,
+        Fremdartikelstueckliste = 28
     }
 }

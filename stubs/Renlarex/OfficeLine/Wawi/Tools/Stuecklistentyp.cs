@@ -15,6 +15,18 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Handelsstueckliste = Handelstückliste,
         OptionalZwangsweise = 4,
         StRzGeliefert = 5,
-        StRzDynGeliefert = 6
+        StRzDynGeliefert = 6,
+        // names of the reservations (037): bills with own component lines, the resolving bill, and the last kind
+        // handled as a single line
+        Eigenstueckliste = Stueckliste,
+        VariableStueckliste = Stueckliste,
+        Auflosung = Makrostückliste,
+        Continue = Handelstückliste,
+        // names of the reservation capture (043): variant and kit bills reserve per component
+        Variante = Stueckliste,
+        Baukasten = Stueckliste,
+        // names of the reservation handlers (042)
+        LosgroesseErfassen = Stueckliste,
+        Variabel = Stueckliste
     }
 }
