@@ -154,6 +154,9 @@ namespace Renlarex.OfficeLine.Engine
         protected string FunctionName { get; private set; }
         protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
+        /// <summary>The screen's data the call works on (its child sets by name).</summary>
+        protected Renlarex.Core.Data.DataContainer Data { get; private set; } = new Renlarex.Core.Data.DataContainer();
+
         protected abstract string Execute();
 
         /// <summary>The host's start of the call: the function name selects what the library does.</summary>
@@ -162,6 +165,13 @@ namespace Renlarex.OfficeLine.Engine
             Mandant = mandant;
             FunctionName = functionName;
             return Execute();
+        }
+
+        /// <summary>The host's start of the call on the screen's data.</summary>
+        public string Run(Mandant mandant, string functionName, Renlarex.Core.Data.DataContainer data)
+        {
+            Data = data ?? new Renlarex.Core.Data.DataContainer();
+            return Run(mandant, functionName);
         }
     }
 }
@@ -175,6 +185,9 @@ namespace Renlarex.OfficeLine.Shared.ClientActions
         /// <summary>The macro variables the client call hands back to the calling macro.</summary>
         protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
+        /// <summary>The screen's data the call works on (its child sets by name).</summary>
+        protected Renlarex.Core.Data.DataContainer Data { get; private set; } = new Renlarex.Core.Data.DataContainer();
+
         protected abstract string Execute();
 
         public string Run(Mandant mandant, string functionName)
@@ -182,6 +195,13 @@ namespace Renlarex.OfficeLine.Shared.ClientActions
             Mandant = mandant;
             FunctionName = functionName;
             return Execute();
+        }
+
+        /// <summary>The host's start of the call on the screen's data.</summary>
+        public string Run(Mandant mandant, string functionName, Renlarex.Core.Data.DataContainer data)
+        {
+            Data = data ?? new Renlarex.Core.Data.DataContainer();
+            return Run(mandant, functionName);
         }
     }
 }
