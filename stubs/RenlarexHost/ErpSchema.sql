@@ -2872,6 +2872,12 @@ CREATE TABLE ELBELOREKBelegePositionenBedarfVerursacher (
 GO
 CREATE VIEW KHKEKBelegePositionenBedarfVerursacher AS SELECT * FROM ELBELOREKBelegePositionenBedarfVerursacher
 GO
+-- 052 053 Disposition: the location of a planning stack
+GO
+ALTER TABLE ELBELORDispoStapel ADD USER_Standort varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_Standort varchar(255) NULL
+GO
 -- 012 (older print engine for Abf documents): print forms (general, country 1 and 4), the print processes of document types
 -- and their steps, production-order purchase quantities; a document's language, form variant and print status date/user.
 CREATE TABLE ELBELORDruckbelege (

@@ -40,6 +40,10 @@ namespace belnetor.Shared.FromSage
         Nichts = Undefined,
         Artikelmengeart_Unbekannt = Undefined,
         Artikelmengeart_Verpackungseinheit = Verpackungsmenge,
+        // names of the disposition engines (052): production orders count in the stock unit, framework
+        // contracts in the sales unit
+        Fertigung = Lagermenge,
+        RahmenVK = Verkaufsmenge,
         // names of the reservations (037), which keep their quantities in the stock unit
         Standard = Lagermenge,
         Erfassung = Lagermenge,
@@ -47,8 +51,6 @@ namespace belnetor.Shared.FromSage
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
         BasisMenge = Basismenge,
-        UZ = Lagermenge,
-        // name of the pallet code (095): production feedback quantities are kept in the stock unit
-        Fertigung = Lagermenge
+        UZ = Lagermenge
     }
 }

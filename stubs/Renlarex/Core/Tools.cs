@@ -21,7 +21,6 @@ namespace Renlarex.Core.Tools
 
         public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);
 
-        /// <summary>Plain text as an RTF document in the given font (Arial when null) and point size; lines become paragraphs.</summary>
         /// <summary>RTF of an HTML text: tags dropped (a line break for br, p and div ends), entities decoded, as plain text in Arial 10.</summary>
         public static string HtmlToRtf(string html)
         {
@@ -30,6 +29,7 @@ namespace Renlarex.Core.Tools
             return PlainTextToRtf(text, "Arial", 10);
         }
 
+        /// <summary>Plain text as an RTF document in the given font (Arial when null) and point size; lines become paragraphs.</summary>
         public static string PlainTextToRtf(string text, string fontName, int fontSize)
         {
             var body = new System.Text.StringBuilder();
@@ -97,7 +97,7 @@ namespace Renlarex.Core.Tools
 
         public static short ToInt16(object value) => IsEmpty(value) ? (short)0 : (value is bool b ? (short)(b ? -1 : 0) : Convert.ToInt16(ToNumber(value), CultureInfo.InvariantCulture));
         public static short ToShort(object value) => ToInt16(value);
-        public static int ToInt32(object value) => IsEmpty(value) ? 0 : (value is bool b ? (b ? -1 : 0) : Convert.ToInt32(ToNumber(value), CultureInfo.InvariantCulture));
+        public static int ToInt32(object value) => IsEmpty(value) ? 0 : (value is bool b ? (b ? -1 : 0) : value is DateTime dt ? (int)dt.ToOADate() : Convert.ToInt32(ToNumber(value), CultureInfo.InvariantCulture));
         public static long ToInt64(object value) => IsEmpty(value) ? 0 : Convert.ToInt64(ToNumber(value), CultureInfo.InvariantCulture);
         public static byte ToByte(object value) => IsEmpty(value) ? (byte)0 : Convert.ToByte(ToNumber(value), CultureInfo.InvariantCulture);
         public static decimal ToDecimal(object value) => IsEmpty(value) ? 0m : Convert.ToDecimal(ToNumber(value), CultureInfo.InvariantCulture);

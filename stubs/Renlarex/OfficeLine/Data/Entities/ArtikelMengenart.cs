@@ -35,6 +35,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         // short names 066 uses (Renlarex.OfficeLine.Engine.ArtikelMengenart there)
         Basis = Basismengenart,
         Handel = Handelsmengenart,
+        // purchase quantity kind of purchase positions (052)
+        Einkaufsmenge = 4,
         // the sales unit as the reservation capture (043) names it
         VK = Handelsmengenart
     }

@@ -26,6 +26,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class BelegDataServiceTransfer
     {
         public bool IstBearbeitbar { get; set; }
+        public DateTime RAVVertragsbeginn { get; set; }
+        public DateTime RAVVertragsende { get; set; }
+        public bool RAVUeberbuchbar { get; set; }
         public int AnzZubehoerLoeschen { get; set; }
         public int AnzTextposLoeschen { get; set; }
         public int VKUrsprungsHandleGeloescht { get; set; }
@@ -69,6 +72,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     {
         /// <summary>Releases the document (nothing is held open here).</summary>
         public void Dispose() { }
+        /// <summary>The document is edited through the data service (the host's private flag; 052 sets it by reflection).</summary>
+        private bool _isDataService;
 
         public Beleg(Mandant mandant, Erfassungsart erfassungsart) : this(mandant, erfassungsart, false) { }
         public Beleg(Mandant mandant, Erfassungsart erfassungsart, bool mitDataService)
@@ -76,6 +81,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Mandant = mandant;
             Erfassungsart = erfassungsart;
             MitDataService = mitDataService;
+            _isDataService = mitDataService;
             Positionen = new BelegPositionCollection(this);
             Belegdatum = DateTime.Today;
         }
@@ -166,6 +172,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>The document type is a framework-contract (RAV) type; the stand-in knows none.</summary>
         public bool IstRavBelegart() => false;
         public bool IstVorverkaufsbeleg { get; set; }
+        /// <summary>The document type holds framework-contract master data (RAV); the stand-in knows none.</summary>
+        public bool IstRavStammdatenBelegart() => false;
+
+        /// <summary>The delivery address (A1) from the address with this number.</summary>
+        public void SetLieferadresse(int adresse)
+        {
+            A1AdressNummer = adresse;
+            var item = Mandant.MainDevice.Entities.Adressen.GetItem(adresse, Mandant.Id);
+            if (item != null) A1Name1 = item.Name1 ?? string.Empty;
+        }
         public int VKUrsprungsHandleTemporaer { get; set; }
 
         /// <summary>A new temporary origin handle (negative, below every one in the document) in VKUrsprungsHandleTemporaer;
@@ -499,6 +515,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Belegdatum = belegdatum;
             Belegjahr = belegjahr;
             Periode = belegdatum.Year * 1000 + belegdatum.Month;
+            // a new document has the user-defined fields of its table (empty)
+            foreach (var column in Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(Mandant.MainDevice.GenericConnection, Table))
+                if (column.StartsWith("USER_", StringComparison.OrdinalIgnoreCase) && UserProperties[column] == null)
+                    UserProperties.Add(new Renlarex.OfficeLine.Engine.UserDefinedField(column, column, 0, false, null, true, null));
         }
 
         /// <summary>Sets the account (ELBELORKontokorrent); false with an error when it does not exist.</summary>

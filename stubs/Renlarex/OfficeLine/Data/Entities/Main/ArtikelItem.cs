@@ -43,5 +43,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Verkaufsmengeneinheit { get; set; }
         public string VerpackungseinheitVK { get; set; }
         public int? PlatzID { get; set; }
+        public bool IstRabattfaehig { get; set; }
+        public bool IstVerkaufsartikel { get; set; }
     }
 }

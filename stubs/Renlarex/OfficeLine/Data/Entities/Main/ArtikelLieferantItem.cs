@@ -24,5 +24,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string BestellnummerValue => Bestellnummer ?? string.Empty;
         public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
         public string Bezeichnung2Value => Bezeichnung2 ?? string.Empty;
+        public decimal UmrechnungsfaktorEKValue => UmrechnungsfaktorEK ?? 0m;
+        public short PreiseinheitEKValue => PreiseinheitEK ?? 0;
     }
 }

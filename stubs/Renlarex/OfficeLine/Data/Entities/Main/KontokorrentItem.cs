@@ -7,6 +7,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
     {
         public string Kto { get; set; }
         public short Mandant { get; set; }
+        public string Matchcode { get; set; }
         public int? Adresse { get; set; }
         public bool IstGesperrt { get; set; }
         public short? Besteuerung { get; set; }
@@ -17,7 +18,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int AdresseValue => Adresse.GetValueOrDefault();
         /// <summary>Prices of the account are gross prices (ERP flag -1/0).</summary>
         public bool Preiskennzeichen { get; set; }
-        public string Matchcode { get; set; }
         public string Gruppe { get; set; }
         public string GruppeValue => Gruppe ?? string.Empty;
         public string KtoArt { get; set; }
