@@ -1,0 +1,157 @@
+Imports System.IO
+Imports belnetor.OfficeLine.Wawi.Edifact.Tools
+Imports Renlarex.OfficeLine.Engine
+Imports Renlarex.OfficeLine.Shared
+Imports Renlarex.OfficeLine.Shared.Customizing
+Imports Renlarex.OfficeLine.Wawi.BelegEngine
+Imports Renlarex.OfficeLine.Wawi.Tools
+Imports Xunit
+Imports Zahlungsavis = belnetor.OfficeLine.Pelriro.Zahlungsavis
+
+''' <summary>The EDIFACT tools (013), their COM face (116) and the payment advice (123) on data\edi-seed.sql: invoice 4711
+''' of D10000 (GLN 4012345000009) with the record layouts AR100/RG100/PR100 and the incoming layout ZA200.</summary>
+Public Class EdifactJobTests
+
+    ''' <summary>The tools after the menu dispatch of mode 102, whose licence check refuses (its box answered with OK):
+    ''' that check is what hands the company to the tools.</summary>
+    Private Shared Function Opened(man As Mandant) As clsMain
+        Dim edi As New clsMain
+        Assert.Equal("", AnswerOk(Function() edi.OpenParameters(102, man, Nothing)))
+        Return edi
+    End Function
+
+    Private Shared Function Satz(edi As clsMain, man As Mandant, art As String) As String
+        Dim beleg As New Beleg(man, Erfassungsart.Verkauf)
+        Assert.True(beleg.Load(4711))
+        Return edi.AusgabeSatzEDI2(beleg, 1, art & "100", 40, art)
+    End Function
+
+    ' EDI-01: menu dispatch: mode 110 opens the licence form without a check, 102 (partner master) is refused by the
+    ' licence library and hands back no form.
+    <Fact>
+    Public Sub OpenParameters_LicenceFormOpensOthersRefused()
+        Using man = Open()
+            Dim edi As New clsMain
+            Assert.StartsWith("function:=2;name:=frmabaEDILizenz", edi.OpenParameters(110, man, Nothing))
+            Assert.Equal("", AnswerOk(Function() edi.OpenParameters(102, man, Nothing)))
+        End Using
+    End Sub
+
+    ' EDI-02, EDI-03, EDI-04, EDI-05, EDI-07: the outgoing invoice, delivery-note, order, order-confirmation and
+    ' goods-receipt records stop at their licence check (refused): the record stays blank.
+    <Theory>
+    <InlineData("RG")> <InlineData("LS")> <InlineData("AU")> <InlineData("OR")> <InlineData("WE")>
+    Public Sub AusgabeSatz_LicensedTypes_AreRefused(art As String)
+        Using man = Open()
+            Assert.Equal(Space(40), Satz(Opened(man), man, art))
+        End Using
+    End Sub
+
+    ' EDI-06: outgoing price-list record PR100 from the document's fields by its layout rows.
+    <Fact>
+    Public Sub AusgabeSatz_PR_WritesRecordByLayout()
+        Using man = Open()
+            Assert.Equal("PR100300123    20261215EUR1             ", Satz(Opened(man), man, "PR"))
+        End Using
+    End Sub
+
+    ' EDI-08: outgoing AR record: constant, number (left, padded), date yyyyMMdd, currency, test flag, blanks.
+    <Fact>
+    Public Sub AusgabeSatz_AR_WritesRecordByLayout()
+        Using man = Open()
+            Assert.Equal("AR100300123    20261215EUR1             ", Satz(Opened(man), man, "AR"))
+        End Using
+    End Sub
+
+    ' EDI-14: incoming payment advice: the line of data\za-eingang.txt is split by the ZA200 layout into the value fields.
+    <Fact>
+    Public Sub EingabeSatz_ZA_FillsValueFields()
+        Using man = Open()
+            Dim edi = Opened(man)
+            Dim zeile = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "za-eingang.txt"))(0)
+            Assert.True(edi.EingabeSatzEDI2(zeile, "ZA200", 1, "ZA"))
+            Assert.Equal("300123", edi.Wert1String)
+            Assert.Equal("20261217", edi.Wert2String)
+            Assert.Equal(119.0, edi.Wert1decimal)
+        End Using
+    End Sub
+
+    ' EDI-16: partner lookups: address from the account, account from the GLN, the partner's customer number and GLN
+    ' for protocol RG.
+    <Fact>
+    Public Sub PartnerLookups_ByAccountAndGln()
+        Using man = Open()
+            Dim edi = Opened(man)
+            Assert.Equal("Kunde Nord GmbH", edi.AdresseAusKonto("D10000", 1))
+            Assert.Equal("D10000", edi.FKTILN("4012345000009"))
+            Assert.Equal("LIEF-77", edi.KundenNummer1_1("D10000", "RG"))
+            Assert.Equal("4012345000009", edi.ILNKunde("D10000", "RG"))
+        End Using
+    End Sub
+
+    ' EDI-19: resetting the EDI locks answers True for a company, False without one.
+    <Fact>
+    Public Sub EDIReset_ResetsForCompanyOnly()
+        Using man = Open()
+            Dim edi As New clsMain
+            Assert.True(edi.EDIReset(man))
+            Assert.False(edi.EDIReset(Nothing))
+        End Using
+    End Sub
+
+    ' EDI-20: the invoice 4711 (counts positively) transformed into the credit note 4712 (negatively): the target's EDI
+    ' flag is cleared; the other way round (source 4712 into 4711) it stays.
+    <Fact>
+    Public Sub Transform_ClearsEdiFlagOnlyFromPositiveToNegative()
+        Using man = Open()
+            Dim handler As New GARRITIXHandler
+            Dim gutschrift As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(gutschrift.Load(4712))
+            gutschrift.UserProperty("USER_EDIFACTR") = "X"
+            Assert.True(handler.Entry(New GarritixContextBelegTransform(man, GarritixDefinitionManager.GarritixListId.belCustomizingTransform, gutschrift, 4711)))
+            Assert.Equal("", CStr(gutschrift.UserProperty("USER_EDIFACTR")))
+
+            Dim rechnung As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(rechnung.Load(4711))
+            rechnung.UserProperty("USER_EDIFACTR") = "X"
+            Assert.True(handler.Entry(New GarritixContextBelegTransform(man, GarritixDefinitionManager.GarritixListId.belCustomizingTransform, rechnung, 4712)))
+            Assert.Equal("X", CStr(rechnung.UserProperty("USER_EDIFACTR")))
+        End Using
+    End Sub
+
+    ' COM-01: the COM face by CreateObject (ProgId obvetorIEdifactTools90.clsMain), late bound as a VB6 client calls it:
+    ' menu dispatch refused, then the AR record of document 4711 and the partner lookup.
+    <Fact>
+    Public Sub ComFace_CreateObject_DispatchesToTools()
+        Using man = Open()
+            Dim edi As Object = CreateObject("obvetorIEdifactTools90.clsMain")
+            Dim oMan As Object = New Renlarex.OfficeLine.Interop90.Mandant(man)
+            Assert.Equal("", AnswerOk(Function() CStr(edi.gsOpenParameters(102, oMan, Nothing))))
+            Dim beleg As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(beleg.Load(4711))
+            Dim abf As Object = New Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg)
+            Assert.Equal("AR100300123    20261215EUR1             ", CStr(edi.AusgabeSatzEDI2(abf, 1, "AR100", 40, "AR")))
+            Assert.Equal("D10000", CStr(edi.FKTILN("4012345000009")))
+            Assert.True(CBool(edi.gReset(oMan)))
+        End Using
+    End Sub
+
+    ' VPZA-01: member accounts of an association account stop at the payment-advice licence (refused): nothing found.
+    <Fact>
+    Public Sub Zahlungsavis_ErmittelnKonten_StopsAtLicence()
+        Using man = Open()
+            Assert.Equal("", AnswerOk(Function() New Zahlungsavis.clsMain().ErmittelnKonten(man, "D10000")))
+        End Using
+    End Sub
+
+    ' VPZA-02: the licence check of the payment advice, silent, is refused with the licence library's reason.
+    <Fact>
+    Public Sub Zahlungsavis_Lizenzpruefung_IsRefused()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Assert.False(New Zahlungsavis.abaBasicFunctions().Lizenzpruefung(man, Zahlungsavis.abaEnum.SECURITY_APPS.SECURITY_APP_Zahlungsavis, Nothing, True, errors))
+            Assert.NotEqual("", errors.GetDescriptionSummary())
+        End Using
+    End Sub
+
+End Class

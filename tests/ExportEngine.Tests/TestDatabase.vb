@@ -1,0 +1,42 @@
+Imports System.IO
+Imports RenlarexHost
+Imports Renlarex.OfficeLine.Engine
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>A company database with the schema and the seeds, made once and copied for each test.</summary>
+Public Module TestDatabase
+
+    Private ReadOnly Template As New Lazy(Of String)(
+        Function()
+            Dim file = Path.Combine(Path.GetTempPath(), "t25-template-" & Guid.NewGuid().ToString("N") & ".db")
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser)
+            HostSession.Seed(file, {"edi-seed.sql", "export-seed.sql"}.Select(Function(s) Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", s)))
+            Return file
+        End Function)
+
+    Public Function NewFile() As String
+        Dim file = Path.Combine(Path.GetTempPath(), "t25-" & Guid.NewGuid().ToString("N") & ".db")
+        IO.File.Copy(Template.Value, file)
+        Return file
+    End Function
+
+    Public Function Open(Optional file As String = Nothing) As Mandant
+        Return HostSession.Open(If(file, NewFile()), 1, Nothing, HostSession.DefaultUser)
+    End Function
+
+    ''' <summary>The host runner on the file; what it printed, then "exit=" and its exit code.</summary>
+    Public Function Runner(file As String, ParamArray args As String()) As String
+        Dim out As New StringWriter, old = Console.Out, code As Integer
+        Console.SetOut(out)
+        Try
+            code = RenlarexHost.Program.Main({"--db", file}.Concat(args).ToArray())
+        Finally
+            Console.SetOut(old)
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+        End Try
+        Return out.ToString() & "exit=" & code
+    End Function
+
+End Module

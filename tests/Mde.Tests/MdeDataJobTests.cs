@@ -1,0 +1,68 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Mde;
+using Xunit;
+
+namespace Mde.Tests
+{
+    /// <summary>The MDE data jobs of 010 (MDE-01…03) on data/mde-seed.sql: target document ERP/2612170001, the goods
+    /// receipt MDE01/7/2612180001 captured against it (2 positions, a batch, 2 serials, a carrier, a picture).</summary>
+    public class MdeDataJobTests
+    {
+        private const long Wareneingang = 2612180001;
+
+        // MDE-01: the host runner's job: deleting the captured goods receipt with "Archiv" first copies it with its
+        // positions, references, batches, serials and carriers into the archive set, then removes the standard rows.
+        [Fact]
+        public void Delete_Archiv_MovesDocumentToArchiveSet()
+        {
+            var file = MdeDatabase.NewFile();
+            Assert.Equal(0, RenlarexHost.Program.Main(new[] { "--db", file, "invoke", "belnetor.Mde.MdeBelegeData.Delete", "1", "7", "MDE01", Wareneingang.ToString(), "Archiv" }));
+            using (var man = MdeDatabase.Open(file))
+            {
+                var conn = man.MainDevice.RealConnection;
+                Assert.Null(MdeBelegeData.Get(conn, null, 1, 7, "MDE01", Wareneingang, TableMode.Standard));
+                Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeBelegePositionen WHERE MachineID = 'MDE01'")));
+                var archiv = MdeBelegeData.Get(conn, null, 1, 7, "MDE01", Wareneingang, TableMode.Archiv);
+                Assert.NotNull(archiv);
+                Assert.Equal(new[] { "A-100", "A-200" }, archiv.Positionen.Select(p => p.Artikelnummer).OrderBy(a => a).ToArray());
+                Assert.Equal(2L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeArchivBelPosRefSn WHERE MdeBelID = " + Wareneingang)));
+                Assert.Equal("CH-2612", MdeDatabase.Scalar(man, "SELECT Charge FROM abaMdeArchivBelPosRefCh WHERE MdeBelID = " + Wareneingang));
+            }
+        }
+
+        // MDE-02: configuration: the document types with their target flag and default ERP code, the user of group
+        // LAGER, the device as the server registered it.
+        [Fact]
+        public void Configuration_ReadsTypesUsersDevices()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection;
+                var arten = MdeBelegartData.Get(conn, null, false);
+                Assert.True(arten["WES"].IstSollBeleg);
+                Assert.False(arten["WE"].IstSollBeleg);
+                Assert.Equal("ELS", arten["WE"].StandardBelegartKennzeichen);
+                var user = MdeUserData.Get(conn, null, "mde1", false);
+                Assert.Equal("LAGER", user.Gruppe);
+                Assert.Equal("3.0.0", MdeDeviceData.GetDevice<MdeDevice>(conn, "MDE01").AppVersion);
+            }
+        }
+
+        // MDE-03: inventory count places of a count list that no longer exists in the ERP are removed (list 9),
+        // those of an existing list stay.
+        [Fact]
+        public void Inventur_DeleteNotExisting_RemovesPlacesOfGoneCountLists()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection;
+                MdeDatabase.Scalar(man, "INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehlliste) VALUES (1, 3, 2026, 11, 'Inventur Halle 1')");
+                MdeInventurData.DeleteNotExistingInventur(conn, null, 1);
+                Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeIVLagerplaetze WHERE ZaehllisteID = 9")));
+                Assert.Equal(1L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeIVLagerplaetze WHERE ZaehllisteID = 3")));
+            }
+        }
+    }
+}

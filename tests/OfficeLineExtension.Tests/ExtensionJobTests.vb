@@ -1,0 +1,48 @@
+Imports System.IO
+Imports belnetor.OfficeLine.Wawi.Extension
+Imports Xunit
+
+''' <summary>The Wawi extension (164 handlers, 169 library) on telrirel-seed.sql + vext-seed.sql: period 12/2026 locked
+''' for the Wawi, 11/2026 open; order 1 (December), order 4 (November); shipping type SPED; a stock-place limit of A-100.</summary>
+Public Class ExtensionJobTests
+
+    Private Shared ReadOnly Plugin As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.OfficeLine.Wawi.Extension.GARRITIX.dll")
+
+    ' VEXT-01: saving a sales document dated in the locked period is stopped (not saved); one of the open period is not.
+    <Fact>
+    Public Sub WawiVk_LockedPeriod_DocumentNotSaved()
+        Dim file = NewFile()
+        Assert.Contains("DoNotSave", Runner(file, "--plugin", Plugin, "garritix", "WawiVk", "BelID=1"))
+        Assert.DoesNotContain("DoNotSave", Runner(file, "--plugin", Plugin, "garritix", "WawiVk", "BelID=4"))
+    End Sub
+
+    ' VEXT-01 (rule): the period check itself: 2026012 locked, 2026011 open, the period of a date.
+    <Fact>
+    Public Sub IstGesperrtWawiPeriode_ByCompanyPeriodTable()
+        Using man = Open()
+            Assert.True(BasicFunctions.IstGesperrtWawiPeriode(man, 2026012, 0))
+            Assert.False(BasicFunctions.IstGesperrtWawiPeriode(man, 2026011, 0))
+            Assert.Equal(2026012, BasicFunctions.GetWawiPeriode(man, New Date(2026, 12, 18)))
+        End Using
+    End Sub
+
+    ' VEXT-04: stock-place limits: A-100 has one active limit on place kind HL, another article none.
+    <Fact>
+    Public Sub Lagerplatzbestandsgrenzen_CountByFilter()
+        Using man = Open()
+            Assert.Equal(1, LagerplatzbestandsGrenzenDataProvider.CountLagerplatzbestandsGrenzen(man, "", "", "HL", 0, "A-100", 0, True))
+            Assert.Equal(0, LagerplatzbestandsGrenzenDataProvider.CountLagerplatzbestandsGrenzen(man, "", "", "HL", 0, "B-999", 0, True))
+        End Using
+    End Sub
+
+    ' VEXT-05: the shipping type SPED with its carrier; an unknown one does not exist.
+    <Fact>
+    Public Sub Versandart_LoadAndExists()
+        Using man = Open()
+            Assert.Equal("D100", VersandartenDataProvider.LoadVersandart(man, "SPED").Versender)
+            Assert.True(VersandartenDataProvider.VersandartExists(man, "SPED"))
+            Assert.False(VersandartenDataProvider.VersandartExists(man, "POST"))
+        End Using
+    End Sub
+
+End Class
