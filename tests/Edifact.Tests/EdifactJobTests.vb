@@ -63,6 +63,41 @@ Public Class EdifactJobTests
         End Using
     End Sub
 
+    ' EDI-09: an incoming order becomes a new document of the company the tools hold; the EDI user fields collected
+    ' from its records (only USER_ names, each once) go to the document's user fields of their class (VKBeleg);
+    ' here the new document is filled from 4711 so that it has the sales user fields.
+    <Fact>
+    Public Sub IncomingOrder_NewDocumentGetsEdiUserFields()
+        Using man = Open()
+            Dim edi = Opened(man)
+            Dim felder As New UserDefinedFieldCollection
+            edi.AddUserFieldEDI("VKBeleg.USER_Kunde", "K-9", felder)
+            edi.AddUserFieldEDI("VKBeleg.USER_Kunde", "K-1", felder)
+            edi.AddUserFieldEDI("Kunde", "K-2", felder)
+            edi.AddUserFieldEDI("EKBeleg.USER_Kontor", "EK-1", felder)
+            Assert.Equal(2, felder.Count)
+            Dim beleg = edi.GetNewAbfBeleg(Erfassungsart.eaLieferscheinVK, False)
+            Assert.Same(man, beleg.Mandant)
+            Assert.True(beleg.Load(4711))
+            edi.CopyUserFieldsEdifactToBeleg(man, beleg, felder)
+            Assert.Equal("K-9", CStr(beleg.UserProperties("USER_Kunde").Value))
+            Assert.True(String.IsNullOrEmpty(CStr(beleg.UserProperties("USER_Kontor").Value)))
+        End Using
+    End Sub
+
+    ' EDI-17: value lookups on document 4711 and currency conversion into the home currency; a field that is no
+    ' column comes back as its own name (error 50895 recorded).
+    <Fact>
+    Public Sub ValueLookups_DocumentFieldsAndCurrency()
+        Using man = Open()
+            Dim edi = Opened(man)
+            Assert.Equal(300123, CInt(edi.oWertKHKVKBelege(4711, "Belegnummer")))
+            Assert.Equal("Kunde Nord GmbH", CStr(edi.oWertKHKVKBelege(4711, "A1Name1")))
+            Assert.Equal("KeineSpalte", CStr(edi.oWertKHKVKBelege(4711, "KeineSpalte")))
+            Assert.Equal(119D, edi.dUmrechnungCalcEW("EUR", 119D, New Date(2026, 12, 17)))
+        End Using
+    End Sub
+
     ' EDI-14: incoming payment advice: the line of data\za-eingang.txt is split by the ZA200 layout into the value fields.
     <Fact>
     Public Sub EingabeSatz_ZA_FillsValueFields()

@@ -31,7 +31,9 @@ Public Module TestDatabase
 
     Private ReadOnly Display As New Lazy(Of String)(
         Function()
-            Process.Start(New ProcessStartInfo("Xvfb", ":94 -screen 0 1024x768x24 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardError = True})
+            Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", ":94 -screen 0 1024x768x24 -nolisten tcp") With {.UseShellExecute = False, .RedirectStandardError = True})
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Not xvfb.HasExited Then xvfb.Kill()
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() If Not xvfb.HasExited Then xvfb.Kill()
             Thread.Sleep(1000)
             Environment.SetEnvironmentVariable("DISPLAY", ":94")
             Return ":94"
