@@ -1,5 +1,7 @@
 Imports System.IO
 Imports belnetor.OfficeLine.Wawi.Extension
+Imports Renlarex.OfficeLine.Wawi.BelegEngine
+Imports Renlarex.OfficeLine.Wawi.Tools
 Imports Xunit
 
 ''' <summary>The Wawi extension (164 handlers, 169 library) on telrirel-seed.sql + vext-seed.sql: period 12/2026 locked
@@ -42,6 +44,48 @@ Public Class ExtensionJobTests
             Assert.Equal("D100", VersandartenDataProvider.LoadVersandart(man, "SPED").Versender)
             Assert.True(VersandartenDataProvider.VersandartExists(man, "SPED"))
             Assert.False(VersandartenDataProvider.VersandartExists(man, "POST"))
+        End Using
+    End Sub
+
+    ' VEXT-02: before a save the carrier comes from the document's shipping type (SPED -> D100); an unknown shipping
+    ' type leaves it as it is.
+    <Fact>
+    Public Sub RefreshSpedition_FromShippingType()
+        Using man = Open()
+            Dim b As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(b.Load(1))
+            b.UserProperty("USER_Spedition") = "ALT"
+            b.Versand = "POST"
+            BasicFunctions.RefreshSpeditionAusVersandartInBeleg(man, b)
+            Assert.Equal("ALT", CStr(b.UserProperty("USER_Spedition")))
+            b.Versand = "SPED"
+            BasicFunctions.RefreshSpeditionAusVersandartInBeleg(man, b)
+            Assert.Equal("D100", CStr(b.UserProperty("USER_Spedition")))
+        End Using
+    End Sub
+
+    ' VEXT-03: the host runner's job on the empty delivery note 5 of order 1, then the handler's call on it: the order's
+    ' positions come in with their remaining quantities (36 - 30 delivered = 6, and 10); a fully delivered position is
+    ' dropped.
+    <Fact>
+    Public Sub LieferscheinTransformieren_RemainingQuantities()
+        Dim file = NewFile()
+        Assert.Contains("GARRITIX WawiLieferscheinTransformieren", Runner(file, "--plugin", Plugin, "garritix", "WawiLieferscheinTransformieren", "BelID=5"))
+        Using man = Open(file)
+            Dim b As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(b.Load(5))
+            BasicFunctions.SetRestMengeInPositionen(man, b)
+            Assert.Equal({6D, 10D}, b.Positionen.Select(Function(p) CDec(p.MengeBasis)).ToArray())
+            Assert.Equal(-1S, b.GarritixProperties.ShortValues("belnetorRefreshForm"))
+
+            Using cmd = man.MainDevice.RealConnection.CreateCommand()
+                cmd.CommandText = "UPDATE ELBELORVKVorgaengePositionen SET GGGeliefert = 10 WHERE Mandant = 1 AND VorPosID = 12"
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim b2 As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(b2.Load(5))
+            BasicFunctions.SetRestMengeInPositionen(man, b2)
+            Assert.Equal({6D}, b2.Positionen.Select(Function(p) CDec(p.MengeBasis)).ToArray())
         End Using
     End Sub
 
