@@ -89,4 +89,19 @@ Public Class ExtensionJobTests
         End Using
     End Sub
 
+    ' VEXT-06: packaging quantities of A-100 (12 per carton): 36 pieces are 3 cartons; 2 cartons set back give 24 pieces.
+    <Fact>
+    Public Sub RecalcMenge_BetweenPiecesAndCartons()
+        Using man = Open()
+            Dim b As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(b.Load(1))
+            Dim pos = b.Positionen(0)
+            BasicFunctions.RecalcMengeVpByMenge(man, pos)
+            Assert.Equal(3D, CDec(pos.UserDefinedProperty("USER_MengeVP")))
+            pos.UserDefinedProperty("USER_MengeVP") = 2D
+            BasicFunctions.RecalcMengeByMengeVP(man, pos)
+            Assert.Equal(24D, CDec(pos.MengeBasis))
+        End Using
+    End Sub
+
 End Class
