@@ -124,6 +124,31 @@ Public Class EdifactJobTests
         End Using
     End Sub
 
+    ' EDI-18: automatic frame-contract assignment of an incoming position: D10000's only contract for S-300 has ended
+    ' (its 2026 term still runs), so the position gets the "ended" warning and no contract; an article without a contract gets nothing.
+    <Fact>
+    Public Sub Rahmenvertrag_EndedContract_WarnsWithoutAssignment()
+        Using man = Open()
+            Using cmd = man.MainDevice.RealConnection.CreateCommand()
+                cmd.CommandText = "INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Basismengeneinheit, Verkaufsmengeneinheit, UmrechnungsfaktorVK, Aktiv) VALUES ('S-300', 1, 'Schraube M10', 'Stk', 'Stk', 1, -1);" &
+                    "INSERT INTO ELBELORRahmenvertrag (Id, Mandant, Typ, Bezeichnung1, Artikelnummer, AuspraegungId, Kto, Rahmenmenge, Rahmenpreis, Wkz, Vertragsbeginn, Vertragsende, IstBeendet, Aktiv, UmrechnungsfaktorVKEK, UmrechnungsfaktorVPVKEK)" &
+                    " VALUES (900, 1, 'VK', 'Vertrag 2026', 'S-300', 0, 'D10000', 500, 0.2, 'EUR', '2026-01-01', '2026-12-31', -1, -1, 1, 1)"
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim edi = Opened(man)
+            Dim beleg As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(beleg.Load(4711))
+            Dim pos As New BelegPosition(beleg) With {.Artikelnummer = "S-300", .Menge = 5, .MengeBasis = 5, .Liefertermin = New Date(2026, 12, 20)}
+            edi.RahmenvertragZuordnungAutomatisch(man, beleg, pos)
+            Assert.Equal(0, pos.RahmenvertragPositionsHandle)
+            Assert.Equal("Artikel S-300: Rahmenvertrag 900 ist beendet.", pos.DataServiceTransfer.RahmenvertragFehler)
+
+            Dim ohne As New BelegPosition(beleg) With {.Artikelnummer = "A-999", .Menge = 1, .MengeBasis = 1, .Liefertermin = New Date(2026, 12, 20)}
+            edi.RahmenvertragZuordnungAutomatisch(man, beleg, ohne)
+            Assert.True(String.IsNullOrEmpty(ohne.DataServiceTransfer.RahmenvertragFehler))
+        End Using
+    End Sub
+
     ' EDI-19: resetting the EDI locks answers True for a company, False without one.
     <Fact>
     Public Sub EDIReset_ResetsForCompanyOnly()
