@@ -32,6 +32,26 @@ namespace Mde.Tests
             }
         }
 
+        // MDE-01 (rule): reading without a machine takes the header's machine for the positions, pictures and carriers;
+        // a document without a workstation reads as "<alle>"; the target document is found by the captured one.
+        [Fact]
+        public void Get_WithoutMachine_UsesHeaderMachine()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection;
+                var beleg = MdeBelegeData.Get(conn, null, 1, 7, null, Wareneingang, TableMode.Standard);
+                Assert.Equal("MDE01", beleg.MachineID);
+                Assert.Equal(2, beleg.Positionen.Count);
+                Assert.Single(beleg.Bilder);
+                Assert.Single(beleg.Ladungstraeger);
+                Assert.Equal("AP1", beleg.Arbeitsplatz);
+                var soll = MdeBelegeData.GetSollBeleg(conn, null, beleg, TableMode.Standard);
+                Assert.Equal(2612170001L, soll.MdeBelID);
+                Assert.Equal("<alle>", soll.Arbeitsplatz);
+            }
+        }
+
         // MDE-02: configuration: the document types with their target flag and default ERP code, the user of group
         // LAGER, the device as the server registered it.
         [Fact]
