@@ -2,6 +2,8 @@ Imports System.IO
 Imports belnetor.OfficeLine.Wawi.Extension
 Imports Renlarex.OfficeLine.Wawi.BelegEngine
 Imports Renlarex.OfficeLine.Wawi.Tools
+Imports Renlarex.OfficeLine.Wawi.LagerEngine
+Imports Renlarex.OfficeLine.Shared.Customizing
 Imports Xunit
 
 ''' <summary>The Wawi extension (164 handlers, 169 library) on telrirel-seed.sql + vext-seed.sql: period 12/2026 locked
@@ -101,6 +103,21 @@ Public Class ExtensionJobTests
             pos.UserDefinedProperty("USER_MengeVP") = 2D
             BasicFunctions.RecalcMengeByMengeVP(man, pos)
             Assert.Equal(24D, CDec(pos.MengeBasis))
+        End Using
+    End Sub
+
+    ' VEXT-01 (stock bookings): a booking without movement type passes unchecked; one dated in the locked period
+    ' 12/2026 is stopped with the period error; one in the open period 11/2026 goes through.
+    <Fact>
+    Public Sub WawiLagerbuchung_LockedPeriodStopsBooking()
+        Using man = Open()
+            Dim handler As New belnetor.OfficeLine.Wawi.Extension.GARRITIX.GARRITIXHandler
+            Dim ctx = Function(art As String, datum As Date) New GarritixContextLagerbuchung(man, GarritixDefinitionManager.GarritixListId.WawiLagerbuchung,
+                New LagerplatzBuchung(man, datum, 2026) With {.Bewegungsart = art, .Bewegungsdatum = datum, .Artikelnummer = "A-100"})
+            Assert.True(handler.Entry(ctx("", New Date(2026, 12, 10))))
+            Dim ex = Assert.ThrowsAny(Of Exception)(Function() handler.Entry(ctx("WE", New Date(2026, 12, 10))))
+            Assert.Contains("Die Periode 2026012 ist für Lagerbuchungen gesperrt.", ex.ToString())
+            handler.Entry(ctx("WE", New Date(2026, 11, 10)))
         End Using
     End Sub
 
