@@ -136,6 +136,7 @@ Public Class GARRITIXHandler
                     Dim aWawiContext As GarritixContextBelegProxyAfterTransformVorgang = context
                     Call SetRestMengeInPositionen(aWawiContext.Mandant, aWawiContext.Beleg)
             End Select
+            aTreffer = True
         Catch ex As Exception
 
             ' An exception is swallowed only when the context carries a non-null "Errors"

@@ -16,8 +16,12 @@ Public Class ExtensionJobTests
     <Fact>
     Public Sub WawiVk_LockedPeriod_DocumentNotSaved()
         Dim file = NewFile()
-        Assert.Contains("DoNotSave", Runner(file, "--plugin", Plugin, "garritix", "WawiVk", "BelID=1"))
-        Assert.DoesNotContain("DoNotSave", Runner(file, "--plugin", Plugin, "garritix", "WawiVk", "BelID=4"))
+        Dim gesperrt = Runner(file, "--plugin", Plugin, "garritix", "WawiVk", "BelID=1")
+        Assert.Contains("DoNotSave", gesperrt)
+        Assert.Contains("GARRITIX WawiVk: false", gesperrt)
+        Dim offen = Runner(file, "--plugin", Plugin, "garritix", "WawiVk", "BelID=4")
+        Assert.DoesNotContain("DoNotSave", offen)
+        Assert.Contains("GARRITIX WawiVk: true", offen)
     End Sub
 
     ' VEXT-01 (rule): the period check itself: 2026012 locked, 2026011 open, the period of a date.
@@ -72,7 +76,7 @@ Public Class ExtensionJobTests
     <Fact>
     Public Sub LieferscheinTransformieren_RemainingQuantities()
         Dim file = NewFile()
-        Assert.Contains("GARRITIX WawiLieferscheinTransformieren", Runner(file, "--plugin", Plugin, "garritix", "WawiLieferscheinTransformieren", "BelID=5"))
+        Assert.Contains("GARRITIX WawiLieferscheinTransformieren: true", Runner(file, "--plugin", Plugin, "garritix", "WawiLieferscheinTransformieren", "BelID=5"))
         Using man = Open(file)
             Dim b As New Beleg(man, Erfassungsart.Verkauf)
             Assert.True(b.Load(5))
@@ -117,7 +121,7 @@ Public Class ExtensionJobTests
             Assert.True(handler.Entry(ctx("", New Date(2026, 12, 10))))
             Dim ex = Assert.ThrowsAny(Of Exception)(Function() handler.Entry(ctx("WE", New Date(2026, 12, 10))))
             Assert.Contains("Die Periode 2026012 ist für Lagerbuchungen gesperrt.", ex.ToString())
-            handler.Entry(ctx("WE", New Date(2026, 11, 10)))
+            Assert.True(handler.Entry(ctx("WE", New Date(2026, 11, 10))))
         End Using
     End Sub
 
