@@ -6,6 +6,8 @@ using belnetor.Shared.Data;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System.Linq;
+using Renlarex.Core.Data;
+using belnetor.Sage100.Integration;
 
 namespace belnetor.Sage100.Wawi.ErwDruck
 {
@@ -255,7 +257,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
 
             // The parameter members must line up with the SQL placeholders by name, so renaming
             // one silently changes the binding.
-            IEnumerable<ErwDruckDataConfig> results = mandant.MainDevice.Query<ErwDruckDataConfig>(sql, new { mandant.Id, beleg.Belegkennzeichen, beleg.Erfassungsart, beleg.KtoGruppe, beleg.Kto, beleg.Versandart, beleg.KtoRechnungsempfaenger, rechnungsempfaenger }, true);
+            IEnumerable<ErwDruckDataConfig> results = mandant.MainDevice.Query<ErwDruckDataConfig>(sql, new { Mandant = mandant.Id, kennzeichen = beleg.Belegkennzeichen, beleg.Erfassungsart, beleg.KtoGruppe, beleg.Kto, beleg.Versandart, beleg.KtoRechnungsempfaenger, Rechnungskreis = rechnungsempfaenger }, true);
 
             //Regeldetails zuordnen
             results.ForEach(p => p.DocumentConfig = ErwDruckDataConfigData.GetDocumentsConfig(mandant, p.ID));
@@ -274,7 +276,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       "and ID = @grundlagenId ";
 
             // An unknown ID gives null, and the next line then throws a NullReferenceException.
-            var result = mandant.MainDevice.QueryFirstOrDefault<ErwDruckDataConfig>(sql, new { mandant.Id, grundlagenId});
+            var result = mandant.MainDevice.QueryFirstOrDefault<ErwDruckDataConfig>(sql, new { Mandant = mandant.Id, grundlagenId});
 
             //Regeldetails zuordnen
             result.DocumentConfig = ErwDruckDataConfigData.GetDocumentsConfig(mandant, grundlagenId);
@@ -307,7 +309,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       "where Mandant = @Mandant " +
                       "and GrundlagenID = @grundlagenId ";
 
-            var result = mandant.MainDevice.Query<ErwDruckDataDocumentConfig>(sql, new { mandant.Id, grundlagenId }, true);
+            var result = mandant.MainDevice.Query<ErwDruckDataDocumentConfig>(sql, new { Mandant = mandant.Id, grundlagenId }, true);
             return result;
         }
 
@@ -317,7 +319,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                       "where Mandant = @Mandant " +
                       "and GrundlagenID = @grundlagenId ";
 
-            var result = mandant.MainDevice.Query<ErwDruckDataUserConfig>(sql, new { mandant.Id, grundlagenId }, true);
+            var result = mandant.MainDevice.Query<ErwDruckDataUserConfig>(sql, new { Mandant = mandant.Id, grundlagenId }, true);
             return result;
         }
     }

@@ -9,5 +9,8 @@ namespace Renlarex.OfficeLine.Data
         public object Value { get; set; }
         /// <summary>The upper bound of a Between clause.</summary>
         public object Value2 { get; set; }
+
+        public ClauseParameter() { }
+        public ClauseParameter(string fieldName, object value) { FieldName = fieldName; Value = value; }
     }
 }

@@ -22,6 +22,8 @@ namespace Renlarex.OfficeLine.Engine
 
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer) => belegnummer.ToString(CultureInfo.InvariantCulture);
         public string FormatBelegnummer(ref short belegjahr, ref int belegnummer, int belId) => FormatBelegnummer(ref belegjahr, ref belegnummer);
+        /// <summary>A purchase document's number, shown as the sales one.</summary>
+        public string FormatBelegnummerEK(short belegjahr, int belegnummer) => FormatBelegnummer(ref belegjahr, ref belegnummer);
 
         public string GetArtikelVariantenText(int auspraegungId) => GetArtikelVariantenText(auspraegungId, default(ArtikelVariantenTextType), null);
 

@@ -27,5 +27,20 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string StatusBearbeiter { get; set; }
         public int? Druckprozess { get; set; }
         public int DruckprozessValue => Druckprozess ?? 0;
+        // the columns the extended print (054) reads, as ...Value (0/empty when NULL)
+        public string A0Empfaenger { get; set; }
+        public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
+        public int? A1AdressNr { get; set; }
+        public int A1AdressNrValue => A1AdressNr ?? 0;
+        public string SpracheValue => Sprache ?? string.Empty;
+        public string Bearbeiter { get; set; }
+        public string BearbeiterValue => Bearbeiter ?? string.Empty;
+        public int? A0AnsprechpartnerID { get; set; }
+        public int A0AnsprechpartnerIDValue => A0AnsprechpartnerID ?? 0;
+        public int? A1AnsprechpartnerID { get; set; }
+        public int A1AnsprechpartnerIDValue => A1AnsprechpartnerID ?? 0;
+        public int? RechnungAnsprechpartnerID { get; set; }
+        public int RechnungAnsprechpartnerIDValue => RechnungAnsprechpartnerID ?? 0;
+        public DateTime StatusDatumValue => StatusDatum ?? DateTime.MinValue;
     }
 }
