@@ -10,7 +10,6 @@ using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using System.Linq;
-using Utils.Extensions;
 using belnetor.Mde;
 using belnetor.Shared.Data;
 

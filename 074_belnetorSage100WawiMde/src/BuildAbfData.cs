@@ -163,13 +163,13 @@ namespace belnetor.Sage100.Wawi.Mde
       return belId > 0;
     }
 
-    public static AbfBelegPosition GetBestellBeleg(Mandant man, int vorPosId, Erfassungsart erfassungsart)
+    public static TelrirelBelegPosition GetBestellBeleg(Mandant man, int vorPosId, Erfassungsart erfassungsart)
     {
       var belArt = erfassungsart == Erfassungsart.ERFASSUNGSART_EINKAUF_BESTELLANFORDERUNG ? "EK" : "VK";
       // With several matches, the highest BelID and then BelPosID is returned, i.e. the latest
       // ordered position; null if none.
       var query = $@"select distinct top 1 b.BelID, b.VorID, bp.BelPosID, bp.VorPosID, '{belArt}' as Referenztyp, b.Belegjahr, b.Belegnummer  from ELBELOR{belArt}Belege b with (readuncommitted) inner join ELBELOR{belArt}Belegarten ba with (readuncommitted) on ba.Kennzeichen = b.Belegkennzeichen inner join ELBELOR{belArt}BelegePositionen bp with (readuncommitted) on bp.Mandant = b.Mandant and bp.BelID = b.BelID where b.Mandant = @Mandant and bp.VorPosID = @vorPosId and ba.GGBestellt = -1 and ba.GGBestelltWirkung = 1 order by b.BelID desc, bp.BelPosID desc";
-      var belPos = man.MainDevice.QueryFirstOrDefault<AbfBelegPosition>(query, new { Mandant = man.Id, vorPosId = vorPosId });
+      var belPos = man.MainDevice.QueryFirstOrDefault<TelrirelBelegPosition>(query, new { Mandant = man.Id, vorPosId = vorPosId });
       return belPos;
     }
 

@@ -13,7 +13,6 @@ using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Shared.Data;
-using Utils.Extensions;
 
 namespace belnetor.Sage100.Wawi.Mde
 {

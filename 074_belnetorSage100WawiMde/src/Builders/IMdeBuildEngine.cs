@@ -8,7 +8,6 @@ using Renlarex.OfficeLine.Wawi.Basic;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Wawi.Mde;
 using belnetor.Sage100.Wawi.Mde.PreBuilders;
-using belnetor.Sage100.Wawi.Mde.Delegates;
 using belnetor.Mde;
 
 namespace belnetor.Sage100.Wawi.Mde.Builders

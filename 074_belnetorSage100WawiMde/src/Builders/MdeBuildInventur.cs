@@ -3,6 +3,7 @@ using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Extensions;
 using belnetor.Sage100.Integration.Lager;
+using belnetor.Sage100.Wawi.Mde.Builders.Inventur;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using belnetor.Sage100.Wawi.Mde.PreBuilders;
 using belnetor.Sage100.Wawi.Mde.Properties;
@@ -23,7 +24,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
     {
         protected int _zaehllisteId;
         protected IVBelegeItem _ivBeleg;
-        protected Inventur _inventur;
+        protected Renlarex.OfficeLine.Wawi.LagerEngine.Inventur _inventur;
         protected InventurManager _invManager;
         protected List<LagerplatzBuchungContainer> _lagerplatzBuchungContainer;
 
@@ -78,7 +79,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                 // The year where the list was actually found is written back, so the Inventur and
                 // InventurManager below work on that year and not on the originally captured one.
                 VorbereiteterBeleg.Belegjahr = jahr;
-                _inventur = new Inventur(man, VorbereiteterBeleg.Belegdatum.GetValueOrDefault(), jahr);
+                _inventur = new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, VorbereiteterBeleg.Belegdatum.GetValueOrDefault(), jahr);
                 _inventur.Mandant = man;
                 _invManager = new InventurManager(man, zlid, VorbereiteterBeleg.Belegjahr.GetValueOrDefault(), VorbereiteterBeleg.Belegdatum.GetValueOrDefault());
                 _lagerplatzBuchungContainer = new List<LagerplatzBuchungContainer>();

@@ -1,6 +1,5 @@
 namespace belnetor.Sage100.Wawi.Mde.Builders
 {
-    using belnetor.Allgemein;
     using belnetor.Mde;
     using belnetor.Sage100.Integration;
     using belnetor.Sage100.Integration.Extensions;

@@ -12,7 +12,6 @@ using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Extensions;
 using belnetor.Sage100.Integration.Lager;
-using belnetor.Sage100.Wawi.Mde.Data;
 
 namespace belnetor.Sage100.Wawi.Mde.Builders
 {

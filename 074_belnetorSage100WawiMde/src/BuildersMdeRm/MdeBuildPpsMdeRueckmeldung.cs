@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using belnetor.Mde;
-using belnetor.Mde.SecurityParameter;
+using static belnetor.Mde.SecurityParameter;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;

@@ -1,3 +1,4 @@
+using belnetor.Mde.Grundlagen;
 using belnetor.Sage100.Integration.Logging;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;

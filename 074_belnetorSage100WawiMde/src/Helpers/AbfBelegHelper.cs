@@ -74,7 +74,7 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
         /// <param name="belPosId"></param>
         /// <param name="erfassungsart"></param>
         /// <returns></returns>
-        public static AbfBelegPosition GetAbfBelegPosition(Mandant mandant, int belPosId, Erfassungsart erfassungsart)
+        public static TelrirelBelegPosition GetAbfBelegPosition(Mandant mandant, int belPosId, Erfassungsart erfassungsart)
         {
             // Purchase positions are read from the EK tables, every other entry type from the VK
             // tables.
@@ -86,7 +86,7 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
                                             FROM ELBELOR{belegTable}BelegePositionen bp with(readuncommitted) inner join ELBELOR{belegTable}Belege b with(readuncommitted) on b.Mandant = bp.Mandant and b.BelID = bp.BelId
                                             where bp.Mandant = @Mandant and bp.BelPosID = @belPosId";
 
-            return mandant.MainDevice.QueryFirstOrDefault<AbfBelegPosition>(getAbfBelegPositionSql, new
+            return mandant.MainDevice.QueryFirstOrDefault<TelrirelBelegPosition>(getAbfBelegPositionSql, new
             {
                 Mandant = mandant.Id,
                 belPosId

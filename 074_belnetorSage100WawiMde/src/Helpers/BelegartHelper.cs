@@ -10,6 +10,7 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.Core.Tools;
+using Lagerwirkung = belnetor.Shared.Lagerwirkung;
 
 namespace belnetor.Sage100.Wawi.Mde.Helpers
 {

@@ -126,7 +126,7 @@ namespace belnetor.Sage100.Wawi.Mde.Inventur
 
             // Stock values are only adjusted on the live table; history records are stamped but
             // left as they are.
-            if (TableMode == InventurTableMode.Live)
+            if (TableMode == InventurTableMode.Standard)
                 RefreshInventurLagerDataByInventurTyp(inventurEroeffnungConfig.MdeInventurmethode);
         }
 
@@ -137,7 +137,7 @@ namespace belnetor.Sage100.Wawi.Mde.Inventur
         private void RefreshInventurLagerDataByInventurTyp(MdeInventurTyp? inventurmethode)
         {
             // Guards the same rule again for any caller that reaches here directly.
-            if (this.TableMode != InventurTableMode.Live)
+            if (this.TableMode != InventurTableMode.Standard)
                 return;
 
             switch (inventurmethode)

@@ -1,5 +1,4 @@
 using belnetor.Mde;
-using belnetor.Mde.AbfLinks;
 using belnetor.Sage100.Integration.Telrirel;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Engine;

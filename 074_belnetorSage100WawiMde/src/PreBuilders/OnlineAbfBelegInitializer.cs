@@ -18,7 +18,7 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
         /// <summary>
         /// Cache of lookups per VorPosID; failed lookups are not cached and are retried.
         /// </summary>
-        private Dictionary<int, AbfBelegPosition> ReferenzBelege { get; } = new Dictionary<int, AbfBelegPosition>();
+        private Dictionary<int, TelrirelBelegPosition> ReferenzBelege { get; } = new Dictionary<int, TelrirelBelegPosition>();
 
         private MdeBuildBase MdeBuilder { get; set; }
 
@@ -51,7 +51,7 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
             if (posRef.ReferenzBelID.GetValueOrDefault() != 0)
                 return;
 
-            AbfBelegPosition belegItem = GetBelegItem(posRef.VorPosID.GetValueOrDefault(), vk);
+            TelrirelBelegPosition belegItem = GetBelegItem(posRef.VorPosID.GetValueOrDefault(), vk);
 
             if (belegItem == null)
                 return;
@@ -67,14 +67,14 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
             posRef.ReferenzBelPosID    = belegItem.BelPosId;
         }
 
-        private AbfBelegPosition GetBelegItem(int vorPosId, bool vk)
+        private TelrirelBelegPosition GetBelegItem(int vorPosId, bool vk)
         {
             if (ReferenzBelege.ContainsKey(vorPosId))
                 return ReferenzBelege[vorPosId];
 
             // Sales documents search orders, purchase documents search supplier orders.
             Erfassungsart erfassungsart = vk ? Erfassungsart.Auftrag : Erfassungsart.Bestellung;
-            AbfBelegPosition result = BuildAbfData.GetBestellBeleg(MdeBuilder.Mandant, vorPosId, erfassungsart);
+            TelrirelBelegPosition result = BuildAbfData.GetBestellBeleg(MdeBuilder.Mandant, vorPosId, erfassungsart);
 
             // A result with BelId 0 counts as not found.
             if (result == null || result.BelId == 0)

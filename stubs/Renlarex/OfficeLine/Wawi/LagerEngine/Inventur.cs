@@ -21,6 +21,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 
         public DateTime Zaehldatum { get; }
         public short Belegjahr { get; }
+        public Renlarex.OfficeLine.Shared.ApplicationStateInfo Errors { get; } = new Renlarex.OfficeLine.Shared.ApplicationStateInfo();
 
         public void KorrekturenInsert(int position, int korrekturart, string beschreibung, int zaehllisteId)
         {
