@@ -76,7 +76,13 @@ namespace belnetor.Mde
         Permanent = 1,
 
         Stichtag = 2,
-        StichtagRest = 3
+        StichtagRest = 3,
+
+        // names of 074 (Inventur/InventurManager)
+        UebernommeneAlt = None,
+        PermanenteInventur = Permanent,
+        AktuelleInventur = Stichtag,
+        InventurRestbestandZumStichtag = StichtagRest
     }
 
     public enum MdeStuecklistenModes : short

@@ -38,6 +38,15 @@ namespace belnetor.Mde {
 			mobileDatenerfassung = 46,
 			mobileDatenerfassungHandel = 30,
 			mobileDatenerfassungProduktion = 58,
+			// names of 074 (the builders' licence checks name the app they check: Handel or Produktion)
+			Mde_Erfassung = mobileDatenerfassung,
+			MdeHandel = mobileDatenerfassungHandel,
+			MdeHandelLok = mobileDatenerfassungHandel,
+			InventurDevice = mobileDatenerfassungHandel,
+			Kommissionierung = mobileDatenerfassungHandel,
+			MdeProduktion = mobileDatenerfassungProduktion,
+			MDEProduktion = mobileDatenerfassungProduktion,
+			SecurityAppsMDEPPS = mobileDatenerfassungProduktion,
 		}
 
 		/// <summary>

@@ -32,7 +32,7 @@ namespace belnetor.Sage100.Wawi.Mde
         /// </summary>
         private static bool VorgangHasZuschlaege(Mandant man, Beleg beleg)
         {
-            int[] belIds = AbfVorgangData.GetBelege(man, beleg.VorgangsHandle, beleg.Erfassungsart, beleg.Kennzeichen).ToArray();
+            int[] belIds = TelrirelVorgangData.GetBelege(man, beleg.VorgangsHandle, beleg.Erfassungsart, beleg.Kennzeichen).ToArray();
             return ZuschlagExists(man, beleg.Erfassungsart, belIds);
         }
     }

@@ -79,7 +79,7 @@ namespace belnetor.Sage100.Wawi.Mde
       // A process id takes precedence over the reference document; in both cases the last document
       // returned is used, and 0 if there is none.
       if (mdeBeleg.VorgangID.GetValueOrDefault() > 0)
-        return AbfVorgangData.GetBelege(man, mdeBeleg.VorgangID.GetValueOrDefault(), erfassungsart, mdeBeleg.Belegkennzeichen).LastOrDefault();
+        return TelrirelVorgangData.GetBelege(man, mdeBeleg.VorgangID.GetValueOrDefault(), erfassungsart, mdeBeleg.Belegkennzeichen).LastOrDefault();
 
       return AbfBelegDataProvider.GetBelege(man, mdeBeleg.ReferenzBelID.GetValueOrDefault(), erfassungsart, mdeBeleg.Belegkennzeichen).LastOrDefault();
     }

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Collections.Generic;
 using Renlarex.OfficeLine.Engine;
@@ -222,7 +223,7 @@ namespace belnetor.Sage100.Wawi.Mde
                     b.BelPosID = belegPosition.Handle;
                     b.BelPosStID = 0;
 
-                    ColliDataAbf.Insert(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), b, belegPosition.Erfassungsart.ToShort());
+                    ColliDataAbf.Insert(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), b, (short)belegPosition.Erfassungsart);
 
                 });
 
@@ -247,7 +248,7 @@ namespace belnetor.Sage100.Wawi.Mde
                     b.BelPosID = belStck.Parent.Handle;
                     b.BelPosStID = belStck.Handle;
 
-                    ColliDataAbf.Insert(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), b, belStck.Parent.Erfassungsart.ToShort());
+                    ColliDataAbf.Insert(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), b, (short)belStck.Parent.Erfassungsart);
                 });
 
             if (belStck.Stuecklistentyp == Stuecklistentyp.Baukasten)
@@ -288,7 +289,7 @@ namespace belnetor.Sage100.Wawi.Mde
         {
             if (!belegPosition.GARRITIXProperties.ExistParameter(ColliMdeNextGarritixProperty))
                 belegPosition.GARRITIXProperties.ObjectValues[ColliMdeNextGarritixProperty] =
-                    ColliDataAbf.Get(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, belegPosition.Parent.HandleNew, belegPosition.HandleNew, 0, belegPosition.Erfassungsart.ToShort());
+                    ColliDataAbf.Get(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, belegPosition.Parent.HandleNew, belegPosition.HandleNew, 0, (short)belegPosition.Erfassungsart);
 
             return belegPosition.GARRITIXProperties.ObjectValues[ColliMdeNextGarritixProperty] as List<ColliItemAbf>;
 
@@ -298,7 +299,7 @@ namespace belnetor.Sage100.Wawi.Mde
         {
             if (!belStck.GARRITIXProperties.ExistParameter(ColliMdeNextGarritixProperty))
                 belStck.GARRITIXProperties.ObjectValues[ColliMdeNextGarritixProperty] =
-                    ColliDataAbf.Get(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, belStck.Parent.Parent.HandleNew, belStck.Parent.HandleNew, belStck.HandleNew, belStck.Parent.Erfassungsart.ToShort());
+                    ColliDataAbf.Get(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, belStck.Parent.Parent.HandleNew, belStck.Parent.HandleNew, belStck.HandleNew, (short)belStck.Parent.Erfassungsart);
 
             return belStck.GARRITIXProperties.ObjectValues[ColliMdeNextGarritixProperty] as List<ColliItemAbf>;
 

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System.Collections.Generic;
 using belnetor.Mde;
 using belnetor.Sage100.Integration.Data;

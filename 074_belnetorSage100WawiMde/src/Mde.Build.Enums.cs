@@ -8,7 +8,10 @@ namespace belnetor.Sage100.Wawi.Mde
         PPSRueckmeldung=3,
         LagerJob=4,
         KommBeleg=5,
-        Lagerbuchung=6
+        Lagerbuchung=6,
+        // names of the picking builder (MdeBuildAbf)
+        ResultTypBelegVk=VK,
+        ResultTypBelegEk=EK
     }
 
     /// <summary>

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -715,7 +716,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                 if (posRef.VorPosID == 0 && _abfBeleg.VorgangsHandle > 0)
                 {
                     //Referenzen im Vorgang suchen
-                    var vorP = AbfVorgangData.GetVorgangPositionsByVorIdAndArtikel(Mandant, _abfBeleg.Erfassungsart,
+                    var vorP = TelrirelVorgangData.GetVorgangPositionsByVorIdAndArtikel(Mandant, _abfBeleg.Erfassungsart,
                         _abfBeleg.VorgangsHandle, result.Artikelnummer, result.AuspraegungsHandle);
                     if (vorP.Any()) posRef.VorPosID = vorP.First().VorPosID;
                 }
@@ -726,7 +727,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                     // The price comes from the first Belegposition of that Vorgang position with a
                     // non-zero price. If there is none, the price stays as SetArtikel left it.
                     var abfBelPos =
-                        AbfVorgangData.GetBelegePositionen(Mandant, posRef.VorPosID.Value, ErfassungsArt)
+                        TelrirelVorgangData.GetBelegePositionen(Mandant, posRef.VorPosID.Value, ErfassungsArt)
                             .FirstOrDefault(b => b.Einzelpreis != 0);
                     if (abfBelPos != null && abfBelPos.Einzelpreis != 0) result.Einzelpreis = abfBelPos.Einzelpreis;
                 }
@@ -1173,7 +1174,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             if (!_abfBeleg.HatAbsolutrabatt1 && !_abfBeleg.HatAbsolutrabatt2 && !_abfBeleg.HatAbsolutrabatt3) return;
             // Absolute discounts are cleared only when the same Vorgang already has an invoice
             // with one. A warning is added when that happens.
-            if (!AbfVorgangData.RechnungMitAbsolutRabattExists(Mandant, _abfBeleg.Erfassungsart,
+            if (!TelrirelVorgangData.RechnungMitAbsolutRabattExists(Mandant, _abfBeleg.Erfassungsart,
                     _abfBeleg.VorgangsHandleNew,
                     _abfBeleg.Belegart.GleichgewichtsStatistikBerechnetWirkung, _abfBeleg.HandleNew)) return;
 
@@ -1430,7 +1431,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
         {
             if (pos.VorgangspositionsHandle == 0) return true;
             var vorPos =
-                AbfVorgangData.GetVorgangPositionsByVorId(Mandant, pos.Parent.Erfassungsart,
+                TelrirelVorgangData.GetVorgangPositionsByVorId(Mandant, pos.Parent.Erfassungsart,
                         pos.Parent.VorgangsHandle)
                     .Where(b => b.Artikelnummer == pos.Artikelnummer && b.AuspraegungID == pos.AuspraegungsHandle);
 
@@ -1564,13 +1565,13 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             PreparePositions();
             // Vorgang positions are read once under VorgangsHandleNew and shared by both following
             // steps.
-            var vorgangPositions = AbfVorgangData.GetVorgangPositionsByVorId(Mandant, _abfBeleg.Erfassungsart,
+            var vorgangPositions = TelrirelVorgangData.GetVorgangPositionsByVorId(Mandant, _abfBeleg.Erfassungsart,
                 _abfBeleg.VorgangsHandleNew);
             PreparePositionsOhneFreigabe(vorgangPositions);
             // The GleichgewichtsStatistik guard is skipped here, so empty positions are handled
             // for every document type.
             RemoveEmptyPositions(vorgangPositions, false);
-            belnetor.Sage100.Integration.Telrirel.Helper.AbfBelegHelper.ArrangePositionenByRefBeleg(Mandant, _abfBeleg);
+            belnetor.Sage100.Integration.Telrirel.Helper.TelrirelBelegHelper.ArrangePositionenByRefBeleg(Mandant, _abfBeleg);
 
             _abfBeleg.Calculate(true);
             _abfBeleg.InitValutaDate();

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using belnetor.Mde;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Telrirel;

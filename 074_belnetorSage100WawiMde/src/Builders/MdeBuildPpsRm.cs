@@ -1,5 +1,6 @@
 namespace belnetor.Sage100.Wawi.Mde.Builders
 {
+    using Renlarex.Core.Data;
     using belnetor.Mde;
     using belnetor.Sage100.Integration;
     using belnetor.Sage100.Integration.Extensions;

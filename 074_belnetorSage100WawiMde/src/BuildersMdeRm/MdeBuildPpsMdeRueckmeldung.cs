@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -19,6 +20,8 @@ using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Pps.Tool;
 using Renlarex.OfficeLine.Shared;
+using Mathematic = Renlarex.OfficeLine.Shared.Mathematic;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
 {

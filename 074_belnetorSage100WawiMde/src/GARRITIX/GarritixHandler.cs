@@ -4,6 +4,8 @@ using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using belnetor.Sage100.Wawi.Mde.Inventur;
+using belnetor.Sage100.Integration.Lager.Inventur;
+using InventurManager = belnetor.Sage100.Wawi.Mde.Inventur.InventurManager;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Customizing;

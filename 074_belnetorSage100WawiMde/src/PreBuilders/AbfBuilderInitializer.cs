@@ -114,7 +114,7 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
                 if (belegartVk != null && belegartVk.GGBestellt)
                     return;
             }
-            var belegIds = AbfVorgangData.GetBelege(mdeBuilder.Mandant, mdeBuilder.VorbereiteterBeleg.VorgangID ?? 0, belegart)?.ToList();
+            var belegIds = TelrirelVorgangData.GetBelege(mdeBuilder.Mandant, mdeBuilder.VorbereiteterBeleg.VorgangID ?? 0, belegart)?.ToList();
             if ((belegIds)?.Count == 0)
                 return;
             // Takes the first document of the process. A null list from the lookup is not caught

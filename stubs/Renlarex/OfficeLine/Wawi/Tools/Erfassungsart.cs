@@ -46,5 +46,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // stock movements of other parties' goods (consumption / receipt)
         Fremdverbrauch = 4300,
         Fremdwareneingang = 4400,
+        // names of the MDE back end (074): purchase requisition / order side, sales delivery side, sales order document
+        ERFASSUNGSART_EINKAUF_BESTELLANFORDERUNG = Einkauf,
+        ERFASSUNGSART_VERKAUF_AUSLIEFERUNG = Verkauf,
+        VKBestellungBeleg = Verkauf,
     }
 }
