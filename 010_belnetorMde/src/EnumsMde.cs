@@ -172,6 +172,9 @@ namespace belnetor.Mde
 
         EinzelpreisAktualisierenEK = 250200450,
         EinzelpreisAktualisierenVK = 250200451,
+        // names of 074 (MdeBuildAbf: refresh prices from the master data)
+        EkPreisStammdatenzugriff = EinzelpreisAktualisierenEK,
+        VkPreisStammdatenzugriff = EinzelpreisAktualisierenVK,
 
         FreigabeVKMitLagerbestand = 250200452,
 
@@ -180,6 +183,11 @@ namespace belnetor.Mde
 
         BearbeiterEK = 250200455,
         BearbeiterVK = 250200456,
+        // names of 074 (MdeBuildAbf)
+        EkBelegBearbeiter = BearbeiterEK,
+        VkBelegBearbeiter = BearbeiterVK,
+        EkLieferterminBearbeiter = LieferterminEK,
+        VkLieferterminBearbeiter = LieferterminVK,
 
         AutofreigabeEbeneEK = 250200457,
         AutofreigabeEbeneVK = 250200458,
@@ -266,6 +274,11 @@ namespace belnetor.Mde
         VersandeinheitVerbund = 10,
         VersandeinheitSortenrein = 11,
         VersandeinheitMisch = 12,
+        // names of 074 (Print/PrintHelper: production, parent / picking / mixed pallet)
+        Pps = Produktion,
+        Vaterpalette = VersandeinheitVerbund,
+        KomPalette = VersandeinheitSortenrein,
+        Mischpalette = VersandeinheitMisch,
     }
 
     /// <summary>
@@ -304,7 +317,11 @@ namespace belnetor.Mde
     {
         Beleg = 0,
         Geraet = 1,
-        SteuerungByZielbelegart = 2
+        SteuerungByZielbelegart = 2,
+        // names of 074 (MdeBuildAbf): taken from the reference document / from the device's capture / by the target document type
+        LeerGemaessMandantenSetting = Beleg,
+        NurIstbeleg = Geraet,
+        ZielbelegartAbhaengig = SteuerungByZielbelegart
     }
 
     /// <summary>
@@ -323,6 +340,10 @@ namespace belnetor.Mde
         Beleg = 0
         , Geraet = 1
         , SteuerungByZielbelegart = 2
+        // names of 074 (MdeBuildAbf): taken from the reference document / the device's document date / by the target document type
+        , LeerGemaessMandantenSetting = Beleg
+        , Belegdatum = Geraet
+        , ZielbelegartAbhaengig = SteuerungByZielbelegart
     }
 
     public enum MdeBelegScanMode : short
@@ -344,7 +365,9 @@ namespace belnetor.Mde
     public enum MdePpsZeiterfassungScanModus : short
     {
         Arbeitsgang = 0,
-        Arbeitsplatz = 1
+        Arbeitsplatz = 1,
+        // name of 074 (MdeBuildPpsMdeRueckmeldung): the scanned number is an operation
+        ArbeitsgangAlsStandard = Arbeitsgang
     }
 
     public enum MdeSollbelegSperrModus : short
@@ -369,6 +392,10 @@ namespace belnetor.Mde
         InventurEmptyLagerplatz = 2001,
         OnlineProduktionStart = 3001,
         OnlineProduktionEnde = 3002,
+        // names of 074 (the builders): article positions, the empty bin of a count
+        Artikelnummer = Artikel,
+        Position = Artikel,
+        EmptyPosition = InventurEmptyLagerplatz,
     }
 
     /// <summary>
@@ -407,6 +434,9 @@ namespace belnetor.Mde
         Produktion = 7,   
         Verkauf = 4000,   
         Einkauf = 4100,   
+        // names of 074 (images of sales / purchase documents)
+        Verkaufsbeleg = Verkauf,
+        Einkaufsbeleg = Einkauf,
     }
 
     /// <summary>
@@ -435,6 +465,8 @@ namespace belnetor.Mde
         SollPosByMdePosStuecklisteOnStartEnd = 4,
         SollPosByRessListeOnStartEnd = 5,
         SollPosByEveryArticleOnStartEnd = 6,
+        // name of 074 (PrebilderPipelineFactory)
+        KeineProduktion = None,
     }
 
     public enum MdeKommissionierstatus : short
@@ -453,6 +485,9 @@ namespace belnetor.Mde
     	NichtFreigeben = 0,
     	NichtFreigebenInZielbelegEinfuegenMengeByVorPos = 1,
     	NichtFreigebenInZielbelegEinfuegenMengeByReferenzPos = 2,
+        // names of 074 (MdeBuildAbf: open process quantity / quantity by the reference document)
+        Lagerarchiv1 = NichtFreigebenInZielbelegEinfuegenMengeByVorPos,
+        Lagerarchiv2 = NichtFreigebenInZielbelegEinfuegenMengeByReferenzPos,
     }
 
     /// <summary>

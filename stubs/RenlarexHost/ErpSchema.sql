@@ -2967,3 +2967,22 @@ CREATE TABLE ELBELORTextbausteineBelegarten (
     PRIMARY KEY (Mandant, Textbaustein, Belegart)
 )
 GO
+-- 074 (MDE back end: count lists of the MDE inventory, their user fields and history heads)
+ALTER TABLE KHKIVBelege ADD USER_OhneNVEBehandlung smallint NULL
+GO
+ALTER TABLE KHKIVBelege ADD USER_Standort varchar(255) NULL
+GO
+CREATE TABLE KHKIVBelegeHistorie (
+    Zaehlliste varchar(255) NULL,
+    Jahr smallint NOT NULL,
+    Mandant smallint NOT NULL,
+    Zaehldatum datetime NULL,
+    IstVerbucht smallint NULL,
+    ZaehllisteID int NOT NULL,
+    Inventurmethode smallint NULL,
+    USER_MDEInventurmethode smallint NULL,
+    USER_OhneNVEBehandlung smallint NULL,
+    USER_Standort varchar(255) NULL,
+    PRIMARY KEY (Jahr, Mandant, ZaehllisteID)
+)
+GO

@@ -16,6 +16,7 @@ namespace belnetor.Sage100.Integration.Lager.Inventur
         public short Mandant { get; set; }
         public short Jahr { get; set; }
         public int ZaehllisteID { get; set; }
+        public string Zaehlliste { get; set; }
         public UserDefinedFieldValueCollection UserDefinedFields { get; } = new UserDefinedFieldValueCollection();
     }
 
@@ -30,7 +31,7 @@ namespace belnetor.Sage100.Integration.Lager.Inventur
             var row = conn.Query("select * from " + Table(tableMode) + " where Mandant = @Mandant and ZaehllisteID = @ZaehllisteID",
                 new { Mandant = mandant.Id, ZaehllisteID = zaehllisteId }, mandant.MainDevice.RealTransaction()).FirstOrDefault() as System.Collections.Generic.IDictionary<string, object>;
             if (row == null) return null;
-            var item = new InventurBelegItem { Mandant = mandant.Id, ZaehllisteID = zaehllisteId, Jahr = Convert.ToInt16(row["Jahr"]) };
+            var item = new InventurBelegItem { Mandant = mandant.Id, ZaehllisteID = zaehllisteId, Jahr = Convert.ToInt16(row["Jahr"]), Zaehlliste = row["Zaehlliste"] as string };
             foreach (var col in row.Where(c => c.Key.StartsWith("USER_", StringComparison.OrdinalIgnoreCase)))
                 item.UserDefinedFields.Add(new UserDefinedField(col.Key, col.Key, 0, false, null, true, null) { Value = col.Value });
             return item;

@@ -10,7 +10,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
 {
     public class Inventur
     {
-        private readonly Mandant _man;
+        private Mandant _man;
 
         public Inventur(Mandant man, DateTime zaehldatum, short belegjahr)
         {
@@ -19,6 +19,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             Belegjahr = belegjahr;
         }
 
+        public Mandant Mandant { get => _man; set => _man = value; }
         public DateTime Zaehldatum { get; }
         public short Belegjahr { get; }
         public Renlarex.OfficeLine.Shared.ApplicationStateInfo Errors { get; } = new Renlarex.OfficeLine.Shared.ApplicationStateInfo();

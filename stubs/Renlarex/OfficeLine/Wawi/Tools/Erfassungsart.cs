@@ -50,5 +50,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         ERFASSUNGSART_EINKAUF_BESTELLANFORDERUNG = Einkauf,
         ERFASSUNGSART_VERKAUF_AUSLIEFERUNG = Verkauf,
         VKBestellungBeleg = Verkauf,
+        AuftragVerkauf = Verkauf,
+        AuftragEinkauf = Einkauf,
+        eaKAufErfassung = Einkauf,
     }
 }
