@@ -60,7 +60,7 @@ namespace Renlarex.OfficeLine.Wawi.Basic
         /// other messages.</summary>
         public event EventHandler<MessageBoxEventArgs> MessageBox;
 
-        public short DoMessageBox(int messageNumber, string text, short defaultResult)
+        public short DoMessageBox(int messageNumber, string text, short defaultResult = 0)
         {
             var e = new MessageBoxEventArgs(messageNumber, text) { Result = defaultResult };
             MessageBox?.Invoke(this, e);
