@@ -512,7 +512,15 @@ namespace belnetor.Mde
         None = 0,
         Vorgang = 1,
         Sollbeleg = 2,
-        SollbelegProTag = 3
+        SollbelegProTag = 3,
+        // names of 074 (BuildAbfData.GetZielBelegId: always a new document / continue the process's document /
+        // collect into the documents made from the target document, per day)
+        Neu = None,
+        Neuanlage = None,
+        NeuerBeleg = None,
+        Fortsetzen = Vorgang,
+        Sammeln = Sollbeleg,
+        SammelnDatumAbgleich = SollbelegProTag
     }
 
     public enum ZuschlagMode : short

@@ -105,9 +105,6 @@ namespace Renlarex.OfficeLine.Shared
 
         public ApplicationStateInfoItem Add(int number, string description, string source, ApplicationStateSeverity severity) => Append(number, description, source, severity);
 
-        /// <summary>The exception as an error (the flag, whether the host also shows it at once, plays no part here).</summary>
-        public ApplicationStateInfoItem AddException(Exception ex, bool show) => AppendException(ex);
-
         public ApplicationStateInfoItem AppendException(Exception ex)
         {
             var item = Append(25020, ex.Message, ex.Source, ApplicationStateSeverity.Error);
