@@ -2986,3 +2986,5 @@ CREATE TABLE KHKIVBelegeHistorie (
     PRIMARY KEY (Jahr, Mandant, ZaehllisteID)
 )
 GO
+ALTER TABLE ELBELORDispoStapelPositionen ADD Projektnummer varchar(255) NULL
+GO

@@ -13,6 +13,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? Dispowoche { get; set; }
         public DateTime? Bestelltermin { get; set; }
         public int? Bestellwoche { get; set; }
+        public DateTime DispoterminValue => Dispotermin ?? default(DateTime);
+        public DateTime BestellterminValue => Bestelltermin ?? default(DateTime);
         public bool Gebindefaktor { get; set; }
         public bool Mindestbestellmenge { get; set; }
     }

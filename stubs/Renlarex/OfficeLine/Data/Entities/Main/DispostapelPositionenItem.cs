@@ -26,6 +26,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public DateTime? Bestelltermin { get; set; }
         public int? Bestellwoche { get; set; }
         public DateTime? Liefertermin { get; set; }
+        public DateTime LieferterminValue => Liefertermin ?? default(DateTime);
+        public string Projektnummer { get; set; }
         public int? Lieferwoche { get; set; }
         public short? Wiederbeschaffungszeit { get; set; }
         public decimal? Menge { get; set; }

@@ -8,6 +8,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
     {
         public short Mandant { get; set; }
         public int BelID { get; set; }
+        public int? VorID { get; set; }
         public string Belegkennzeichen { get; set; }
         public string BelegkennzeichenValue { get => Belegkennzeichen; set => Belegkennzeichen = value; }
         public int? LagerJobID { get; set; }

@@ -9,5 +9,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int BelPosID { get; set; }
         public string Artikelnummer { get; set; }
         public int AuspraegungID { get; set; }
+        public string RessourcenummerAPValue { get; set; }
     }
 }
