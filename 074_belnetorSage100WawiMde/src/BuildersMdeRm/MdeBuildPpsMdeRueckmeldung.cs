@@ -453,20 +453,20 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
             {
                 if (rueckmeldung.ArbeitsplatzKostenRuestenIst == decimal.Zero)
                 {
-                    rueckmeldung.ArbeitsplatzKostenRuestenIst = BasicFunctions.RessourceEinzelPreis(
+                    rueckmeldung.ArbeitsplatzKostenRuestenIst = Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(
                         Mandant, 1, rueckmeldung.Arbeitsplatznummer, 1);
                 }
 
                 if (rueckmeldung.LohnKostenRuestenIst == decimal.Zero &&
                     string.IsNullOrWhiteSpace(rueckmeldung.Mitarbeiternummer))
                 {
-                    rueckmeldung.LohnKostenRuestenIst = BasicFunctions.RessourceEinzelPreis(
+                    rueckmeldung.LohnKostenRuestenIst = Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(
                         Mandant, 1, rueckmeldung.Arbeitsplatznummer, 3);
                 }
                 else
                 {
                     rueckmeldung.LohnKostenRuestenIst =
-                        BasicFunctions.RessourceEinzelPreis(Mandant, 1,
+                        Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(Mandant, 1,
                             rueckmeldung.Mitarbeiternummer, 5);
                 }
             }
@@ -474,7 +474,7 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
             {
                 if (rueckmeldung.ArbeitsplatzKostenBetriebIst == decimal.Zero)
                 {
-                    rueckmeldung.ArbeitsplatzKostenBetriebIst = BasicFunctions.RessourceEinzelPreis(
+                    rueckmeldung.ArbeitsplatzKostenBetriebIst = Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(
                         Mandant, 1, rueckmeldung.Arbeitsplatznummer, 2);
                 }
 
@@ -483,13 +483,13 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
                     if (string.IsNullOrWhiteSpace(rueckmeldung.Mitarbeiternummer) &&
                         rueckmeldung.LohnKostenArbeitsplatzGet)
                     {
-                        rueckmeldung.LohnKostenBetriebIst = BasicFunctions.RessourceEinzelPreis(
+                        rueckmeldung.LohnKostenBetriebIst = Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(
                             Mandant, 1, rueckmeldung.Arbeitsplatznummer, 4);
                     }
                     else
                     {
                         rueckmeldung.LohnKostenBetriebIst =
-                            BasicFunctions.RessourceEinzelPreis(Mandant, 1,
+                            Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(Mandant, 1,
                                 rueckmeldung.Mitarbeiternummer, 5);
                     }
                 }
@@ -498,10 +498,10 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
             // Only the setup totals are written, from both the setup and the operating paths,
             // using the separate workplace and employee hours.
             rueckmeldung.ArbeitsplatzKostenRuestenGesamtIst =
-                BasicFunctions.RessourceGesamtPreis(m1, rueckmeldung.ArbeitsplatzKostenRuestenIst) *
+                Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m1, rueckmeldung.ArbeitsplatzKostenRuestenIst) *
                 rueckmeldung.ArbeitsplatzanteilFaktor;
             rueckmeldung.LohnKostenRuestenGesamtIst =
-                BasicFunctions.RessourceGesamtPreis(m2, rueckmeldung.LohnKostenRuestenIst) *
+                Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m2, rueckmeldung.LohnKostenRuestenIst) *
                 rueckmeldung.LohnanteilFaktor;
         }
 

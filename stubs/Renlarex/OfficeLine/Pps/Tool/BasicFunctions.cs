@@ -15,7 +15,7 @@ namespace Renlarex.OfficeLine.Pps.Tool
         /// <summary>The cost rate per hour of a resource: cost types 1-3 (labour) from the worker
         /// (ELBELORMitarbeiter.KostensatzRuesten/KostensatzBetrieb), 4 and 5 from the work place
         /// (ELBELORPpsArbeitsplaetze.KostensatzRuesten/KostensatzBetrieb); types 2 and 4 are setup.</summary>
-        public static decimal RessourceEinzelPreis(Mandant mandant, short wartezustand, string ressourceNummer, short kostenart, int variante)
+        public static decimal RessourceEinzelPreis(Mandant mandant, short wartezustand, string ressourceNummer, short kostenart, int variante = 0)
         {
             var ruesten = kostenart == 2 || kostenart == 4;
             var table = kostenart >= 4 ? "ELBELORPpsArbeitsplaetze" : "ELBELORMitarbeiter";
