@@ -29,6 +29,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegBasic;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.Shared.RealTimeData.Common;
 using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
