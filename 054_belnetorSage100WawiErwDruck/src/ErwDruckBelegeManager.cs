@@ -9,6 +9,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using Renlarex.Core.Data;
 using System.Net;
 using System.IO;
 using belnetor.Sage100.Integration;
@@ -19,7 +20,6 @@ using belnetor.Sage100.Integration.Entities;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Print;
 using Renlarex.Core.Base;
-using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 
@@ -198,7 +198,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                     //Drucken der Original-Exemplare muss als erstes erfolgen
                     if (druckbeleg.ErwDruckDataConfig.AnzahlOriginale > 0)
                     {
-                        DmsHelperAbfBeleg dmsHelper = new DmsHelperAbfBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
+                        DmsHelperTelrirelBeleg dmsHelper = new DmsHelperTelrirelBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
                         dmsHelper.PrepareDruckProcessForPdfExport(druckbeleg.DruckProzess);
                         PrintBeleg(druckbeleg, druckbeleg.ErwDruckDataConfig.AnzahlOriginale, false);
                         dmsHelper.BelegToArchiv(druckbeleg.DruckProzess);
@@ -231,7 +231,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                     if (druckbeleg.Semaphore == null) continue;
                     if (!String.IsNullOrWhiteSpace(druckbeleg.FehlerText)) continue;
                     if (!Directory.Exists(druckbeleg.ErwDruckDataConfig.ExportPfad)) Directory.CreateDirectory(druckbeleg.ErwDruckDataConfig.ExportPfad);
-                    DmsHelperAbfBeleg dmsHelper = new DmsHelperAbfBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
+                    DmsHelperTelrirelBeleg dmsHelper = new DmsHelperTelrirelBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
                     dmsHelper.PrepareDruckProcessForPdfExport(druckbeleg.DruckProzess);
                     _printEngine.ExportProzess(_man, druckbeleg.DruckProzess, druckbeleg.Benutzer, druckbeleg.ErwDruckDataConfig.ExportPfad, druckbeleg.DateinameFormatted, druckbeleg.ErwDruckDataConfig.ExportDateiformat, druckbeleg.NamedParameters);
                     dmsHelper.BelegToArchiv(druckbeleg.DruckProzess);
@@ -259,7 +259,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                 {
                     if (druckbeleg.Semaphore == null) continue;
                     if (!String.IsNullOrWhiteSpace(druckbeleg.FehlerText)) continue;
-                    DmsHelperAbfBeleg dmsHelper = new DmsHelperAbfBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
+                    DmsHelperTelrirelBeleg dmsHelper = new DmsHelperTelrirelBeleg(_man, druckbeleg.BelID, druckbeleg.Erfassungsart);
                     dmsHelper.PrepareDruckProcessForPdfExport(druckbeleg.DruckProzess);
                     SendBeleg(druckbeleg);
                     dmsHelper.BelegToArchiv(druckbeleg.DruckProzess);

@@ -174,8 +174,6 @@ namespace RenlarexHost
                 case L.BelegContainerToBeleg:
                 case L.BelegProxyContainerToBeleg:
                     return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
-                case L.BelegServiceBeforeServiceCall:
-                case L.BelegServiceBeforeServiceCall_V711:
                 // extended tax cases (099) and customer/supplier maintenance (137): save and check, transform, article set,
                 // print areas, sales order to purchase document (QuellBelID=<sales order>), proxy container and position events
                 case L.BelegSpeichernVor:
@@ -235,6 +233,8 @@ namespace RenlarexHost
                         args.TryGetValue("Aenderung", out var ae) ? (Positionsaenderung)Enum.Parse(typeof(Positionsaenderung), ae) : Positionsaenderung.ArtikelpositionMengeneinheit);
                 case L.BelegProxyServiceCall:
                 case L.BelegProxyServiceCallCheckOnly:
+                case L.BelegServiceBeforeServiceCall:
+                case L.BelegServiceBeforeServiceCall_V711:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);

@@ -2749,6 +2749,129 @@ ALTER TABLE ELBELORKontokorrent ADD USER_OhneVerpackungStatistikmengen smallint 
 GO
 ALTER TABLE ELBELORArtikel ADD USER_OhneVerpackungStatistikmengen smallint NULL
 GO
+-- 054/055 belnetor.Sage100.Wawi.ErwDruck: contact persons and their assignment per document kind, e-mail settings per address
+-- and document kind, e-mail texts, document-type flags, the document's language/editor/contacts/status date, account
+-- invoice circle, mail settings (USysSetup) and the print-position text table
+CREATE TABLE ELBELORAnsprechpartner (
+    Nummer int NOT NULL,
+    Mandant smallint NOT NULL,
+    Adresse int NULL,
+    Anrede varchar(255) NULL,
+    Vorname varchar(255) NULL,
+    Nachname varchar(255) NULL,
+    Briefanrede varchar(255) NULL,
+    EMail varchar(255) NULL,
+    PRIMARY KEY (Mandant, Nummer)
+)
+GO
+CREATE VIEW KHKAnsprechpartner AS SELECT * FROM ELBELORAnsprechpartner
+GO
+CREATE TABLE ELBELORAnsprechpartnerZuordnung (
+    Adresse int NOT NULL,
+    Typ int NOT NULL,
+    Mandant smallint NOT NULL,
+    Ansprechpartner int NULL,
+    PRIMARY KEY (Mandant, Adresse, Typ)
+)
+GO
+CREATE TABLE ELBELORAdressenBelegartenKommunikation (
+    Adresse int NOT NULL,
+    TypBelegart int NOT NULL,
+    Mandant smallint NOT NULL,
+    StandardEMailAn smallint NULL,
+    StandardEMailCc smallint NULL,
+    StandardEMailBcc smallint NULL,
+    EMailAn varchar(255) NULL,
+    EMailCc varchar(255) NULL,
+    EMailBcc varchar(255) NULL,
+    PRIMARY KEY (Mandant, Adresse, TypBelegart)
+)
+GO
+CREATE TABLE ELBELORAdressenBelegartenEMailZuordnung (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Adresse int NULL,
+    TypBelegart int NULL,
+    Ansprechpartner int NULL,
+    EMailAn smallint NULL,
+    EMailCc smallint NULL,
+    EMailBcc smallint NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELOREmailTexte (
+    Benutzer varchar(255) NOT NULL,
+    Sprache varchar(255) NOT NULL,
+    Belegart int NOT NULL,
+    Mandant smallint NOT NULL,
+    EMailBetreff varchar(255) NULL,
+    EMailAnsprache varchar(255) NULL,
+    EMailText varchar(max) NULL,
+    EMailTextHTML varchar(max) NULL,
+    EMailSignatur varchar(max) NULL,
+    EMailSignaturHTML varchar(max) NULL,
+    EMailAn varchar(255) NULL,
+    EMailCc varchar(255) NULL,
+    EMailBcc varchar(255) NULL,
+    PRIMARY KEY (Mandant, Benutzer, Sprache, Belegart)
+)
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Ansprechpartnerzuordnung int NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Gleichgewichtsstatistik smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD MitFibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD BezeichnungReport varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Initialbeleg smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Ansprechpartnerzuordnung int NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Gleichgewichtsstatistik smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD MitFibuUebergabe smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD BezeichnungReport varchar(255) NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD Initialbeleg smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A1AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD RechnungAnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Rechnungsempfaenger varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD Rechnungskreis varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_EmailBetreff varchar(255) NULL
+GO
+CREATE TABLE tELBELORPrintPositionText (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    [Text] varchar(max) NULL
+)
+GO
+ALTER TABLE ELBELOREKBelege ADD A0AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A1AnsprechpartnerID int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD RechnungAnsprechpartnerID int NULL
+GO
+-- 066 belnetor.Sage100.Wawi.Konditionen: the demand causers of purchase document lines (price origin: the purchase line
+-- covering a sales line)
+CREATE TABLE ELBELOREKBelegePositionenBedarfVerursacher (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    VerursacherID int NOT NULL,
+    Verursachertyp int NOT NULL,
+    PRIMARY KEY (Mandant, BelPosID, VerursacherID, Verursachertyp)
+)
+GO
+CREATE VIEW KHKEKBelegePositionenBedarfVerursacher AS SELECT * FROM ELBELOREKBelegePositionenBedarfVerursacher
+GO
 -- 012 (older print engine for Abf documents): print forms (general, country 1 and 4), the print processes of document types
 -- and their steps, production-order purchase quantities; a document's language, form variant and print status date/user.
 CREATE TABLE ELBELORDruckbelege (
@@ -2987,4 +3110,13 @@ CREATE TABLE KHKIVBelegeHistorie (
 )
 GO
 ALTER TABLE ELBELORDispoStapelPositionen ADD Projektnummer varchar(255) NULL
+GO
+-- RENROZO batches (086): descriptions of the security permissions (Mandant.Security.Permissions)
+CREATE TABLE USysSecurityPermissions (
+    Permission varchar(255) NOT NULL PRIMARY KEY,
+    Description varchar(255) NULL
+)
+GO
+-- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
+ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO

@@ -77,15 +77,9 @@ namespace Renlarex.Shared.RealTimeData.Common
     public class NamedParameters : List<NamedParameter>
     {
         /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
+        public bool Remove(string name) => RemoveAll(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase)) > 0;
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
         public NamedParameter FromName(string name) => TryGetItem(name);
-
-        /// <summary>Removes the parameter of that name; false when there is none.</summary>
-        public bool Remove(string name)
-        {
-            var p = TryGetItem(name);
-            return p != null && Remove(p);
-        }
 
         public void SetParameter(string name, object value)
         {

@@ -21,5 +21,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Name2 { get; set; }
         public string LieferZusatz { get; set; }
         public string LieferLand { get; set; }
+        public string Matchcode { get; set; }
+        public string EMail { get; set; }
+        public string EMailValue => EMail ?? string.Empty;
     }
 }
