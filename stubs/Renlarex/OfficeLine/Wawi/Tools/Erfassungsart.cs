@@ -56,6 +56,13 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // stock movements of other parties' goods (consumption / receipt)
         Fremdverbrauch = 4300,
         Fremdwareneingang = 4400,
+        // names of the MDE back end (074): purchase requisition / order side, sales delivery side, sales order document
+        ERFASSUNGSART_EINKAUF_BESTELLANFORDERUNG = Einkauf,
+        ERFASSUNGSART_VERKAUF_AUSLIEFERUNG = Verkauf,
+        VKBestellungBeleg = Verkauf,
+        AuftragVerkauf = Verkauf,
+        AuftragEinkauf = Einkauf,
+        eaKAufErfassung = Einkauf,
         // extended print (054): sales documents and orders are sales captures; the banking documents are a capture of their own
         VKBeleg = Verkauf,
         BANOpShDokumente = 4500,
