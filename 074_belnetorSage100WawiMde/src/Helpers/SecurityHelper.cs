@@ -1,7 +1,9 @@
-// Missing own class of 074 (named by the builders and the GARRITIX handler): the licence checks of the MDE apps
-// through belnetor.Sage100.Integration.Security, and the one-time encryption of the capture users' passwords.
+// Missing own class of 074 (named by the builders and the GARRITIX handler): the licence checks of the MDE apps (the
+// licence library decides, through belnetor.Sage100.Integration.Security.GetLicense), and the one-time encryption of the
+// capture users' passwords.
 using System.Linq;
 using belnetor.Mde;
+using belnetor.OfficeLine.Wawi.abaTools;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.Encryption;
 using Renlarex.OfficeLine.Engine;
@@ -13,16 +15,19 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
     {
         /// <summary>The licence of the app; failures are written into errors.</summary>
         public static bool LicValid(Mandant man, ApplicationStateInfo errors, string securityAppName, SecurityParameter.SecurityApps securityAppId)
-        {
-            return Integration.Security.LicValid(man, (short)securityAppId, securityAppName, SecurityParameter.SecurityAppRevision,
-                false, SecurityParameter.SecurityAppSupportsLightVersion, true, errors);
-        }
+            => LicValid(man, errors, securityAppName, securityAppId, string.Empty);
 
         /// <summary>The licence of the app counted per device (SecurityParameter.SecurityDeviceLicenseName).</summary>
         public static bool LicValidDevice(Mandant man, ApplicationStateInfo errors, string securityAppName, SecurityParameter.SecurityApps securityAppId, string machineId, MdeUser mdeUser)
+            => LicValid(man, errors, securityAppName, securityAppId, SecurityParameter.SecurityDeviceLicenseName);
+
+        private static bool LicValid(Mandant man, ApplicationStateInfo errors, string securityAppName, SecurityParameter.SecurityApps securityAppId, string deviceLicenseName)
         {
-            return Integration.Security.LicValid(man, (short)securityAppId, securityAppName, SecurityParameter.SecurityAppRevision,
-                false, SecurityParameter.SecurityAppSupportsLightVersion, SecurityParameter.SecurityDeviceLicenseName, true, errors);
+            object addIn = null;
+            var licErrors = new LicErrorCollection();
+            var license = Integration.Security.GetLicense(man, (short)securityAppId, securityAppName, SecurityParameter.SecurityAppRevision,
+                false, SecurityParameter.SecurityAppSupportsLightVersion, deviceLicenseName, true, errors);
+            return license != null && license.bValidate(ref addIn, true, ref licErrors);
         }
 
         /// <summary>Once per company: the capture users' plain passwords (Password) are stored encrypted (Passwort).</summary>
