@@ -257,12 +257,11 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GarritixHandler
                     var buchungen = LagerbuchungenByPosDictionary[buchung];
                     buchungen.ForEach(delegate(LagerplatzBuchungContainer lbuch)
                     {
-                        // A missing part id is stored as 0, the same value used when the key was
-                        // built.
-                        if (GetPosStueckIdFromKey(buchung, out var belPosId, out var lagPlatzId, out var belPosStId))
-                            KonsiLagerData.UpsertKonsiLagerplatzBuchung(Mandant, belPosId, lagPlatzId,
+                        // A missing place id is stored as 0.
+                        if (GetPosStueckIdFromKey(buchung, out var belPosId, out var belPosStId, out var lagPlatzId))
+                            KonsiLagerData.UpsertKonsiLagerplatzBuchung(Mandant, belPosId, lagPlatzId ?? 0,
                                 Beleg.Erfassungsart,
-                                belPosStId ?? 0, lbuch.BuchungsHandle);
+                                belPosStId, lbuch.BuchungsHandle);
                     });
                 }
             }

@@ -6,3 +6,9 @@ GO
 INSERT INTO abaKonsiLagerAdresse (Mandant, Konto, Belegart, KonsiLagerplatzId, LagerBewegungsart, LagerUmbRichtung, Buchungsgrundlage, HandlePaletten)
 VALUES (1, 'D100', 'VVL', 2, 'ZM', 2, 0, 0)
 GO
+-- the delivery note's position 1 (36 x A-100) is taken from bin HL-01
+INSERT INTO ELBELORVKBelegePositionenLager (Mandant, BelPosID, PlatzID, Menge, MengeBasis) VALUES (1, 201, 1, 36, 36)
+GO
+-- stock rows: the next number after the seeded row of HL-01
+INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('ELBELORLagerplatzbestaende', 1, 10)
+GO

@@ -181,6 +181,10 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             var where = "Mandant = " + _man.Id + " AND BuchungsID = " + BuchungsHandle;
             int herkunft = _man.MainDevice.Lookup.GetInt32("HerkunftsLPKennung", "ELBELORLagerplatzbuchungen", where);
             int ziel = _man.MainDevice.Lookup.GetInt32("ZielLPKennung", "ELBELORLagerplatzbuchungen", where);
+            // the stored booking's article and quantity are taken back (a caller may know only the booking's handle)
+            Artikelnummer = _man.MainDevice.Lookup.GetString("Artikelnummer", "ELBELORLagerplatzbuchungen", where);
+            AuspraegungsHandle = _man.MainDevice.Lookup.GetInt32("AuspraegungID", "ELBELORLagerplatzbuchungen", where);
+            MengeLager = _man.MainDevice.Lookup.GetDecimal("MengeLager", "ELBELORLagerplatzbuchungen", where);
             var conn = _man.MainDevice.GenericConnection;
             conn.BeginTransaction();
             try
