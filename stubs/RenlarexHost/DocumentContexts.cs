@@ -61,6 +61,7 @@ namespace RenlarexHost
             {
                 case L.VKBelegLoad:
                 case L.EKBelegDelete:
+                case L.Beleg_Laden:
                     return new GarritixContextBeleg(man, id, beleg);
                 case L.VKBelegSave:
                 case L.EKBelegSave:

@@ -47,6 +47,17 @@ VALUES ('VKBelegart', 'USER_UebernahmeLieferterminAusVorbeleg', 2, 'Liefertermin
 GO
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250207301, 0, '*', '4')
 GO
+-- the take-over of surcharges is switched by a user field of the document type and one of the account (off here)
+ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeZuschlagVorbeleg smallint
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_UebernahmeZuschlagVorbeleg smallint
+GO
+UPDATE ELBELORVKBelegarten SET USER_UebernahmeZuschlagVorbeleg = 0
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
+VALUES ('VKBelegart', 'USER_UebernahmeZuschlagVorbeleg', 2, 'Zuschläge aus Vorbeleg', 2, -1, 0, 0, 0),
+       ('Kontokorrent', 'USER_UebernahmeZuschlagVorbeleg', 2, 'Zuschläge aus Vorbeleg', 2, -1, 0, 0, 0)
+GO
 -- BST-02: a purchase order (EK BelID 1, A-100 x 48) whose article heads an accessory group (user field USER_ZubehoerKennung
 -- 1024) with one automatic accessory: K-1 (carton), one per started 12 pieces (factor 1/12, rounded up), manual price 0.40.
 INSERT INTO ELBELOREKVorgaenge (Mandant, VorID, Matchcode, Empfaenger, GGErfuellt) VALUES (1, 7, 'Maier Schrauben', 'K200', 0)
@@ -79,11 +90,13 @@ ALTER TABLE ELBELOREKBelegePositionen ADD USER_UrsprungsID int
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerKennung smallint
 GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerID int
+GO
 ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerText varchar(255)
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextHTML varchar(255)
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextRTF varchar(255)
 GO
-UPDATE ELBELOREKBelegePositionen SET USER_UrsprungsID = 301, USER_ZubehoerKennung = 1024, USER_ZubehoerText = '', USER_ZubehoerTextHTML = '', USER_ZubehoerTextRTF = '' WHERE Mandant = 1 AND BelPosID = 301
+UPDATE ELBELOREKBelegePositionen SET USER_UrsprungsID = 301, USER_ZubehoerID = 0, USER_ZubehoerKennung = 1024, USER_ZubehoerText = '', USER_ZubehoerTextHTML = '', USER_ZubehoerTextRTF = '' WHERE Mandant = 1 AND BelPosID = 301
 GO

@@ -1,11 +1,5 @@
 -- Seed for VLH-01 (120 macro ValidateBelegartVerleihung): a sales document type with rental effect (user field
 -- USER_VerleihBewegungsartKennung = 1, Verleihung), one without, and a rental article with batch duty.
-ALTER TABLE ELBELORVKBelegarten ADD USER_VerleihBewegungsartKennung smallint
-GO
-ALTER TABLE ELBELORArtikel ADD USER_IstVerleihartikel smallint
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VerleihungPartiepflicht smallint
-GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_VerleihBewegungsartKennung) VALUES ('VVM', 'Mietschein', 1), ('VVL', 'Lieferschein', 0)
 GO
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Basismengeneinheit, Verkaufsmengeneinheit, UmrechnungsfaktorVK, Aktiv, USER_IstVerleihartikel, USER_VerleihungPartiepflicht)
