@@ -14,6 +14,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         public string Bezeichnung { get; set; }
         /// <summary>The name of the document type on reports.</summary>
         public string BezeichnungReport => Bezeichnung;
+        public bool Initialbeleg { get; set; }
         public string Nummernkreis { get; set; }
         public bool FibuUebergabe { get; set; }
         public short VKProjekt { get; set; }

@@ -65,8 +65,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Projektnummer { get; set; }
     }
 
-    public class Beleg
+    public class Beleg : System.IDisposable
     {
+        /// <summary>Releases the document (nothing is held open here).</summary>
+        public void Dispose() { }
+
         public Beleg(Mandant mandant, Erfassungsart erfassungsart) : this(mandant, erfassungsart, false) { }
         public Beleg(Mandant mandant, Erfassungsart erfassungsart, bool mitDataService)
         {
@@ -117,6 +120,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Wkz { get; set; } = "EUR";
         public decimal Fremdwaehrungskurs { get; set; } = 1m;
         public DateTime Liefertermin { get; set; }
+        public DateTime StatusDatum { get; set; }
         public int Lieferwoche { get; set; }
         public short Lieferinfo { get; set; }
         public decimal Bruttobetrag { get; set; }
@@ -178,8 +182,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public ParameterBag Bag { get; } = new ParameterBag();
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
-        /// <summary>Nothing to free: the stand-in document holds no open resources.</summary>
-        public void Dispose() { }
         /// <summary>Saved positions removed from the document (deleted on save).</summary>
         public List<BelegPosition> PositionenDeleted { get; } = new List<BelegPosition>();
         public BelegDataServiceTransfer DataServiceTransfer { get; } = new BelegDataServiceTransfer();
@@ -263,6 +265,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 HandleReferenzbeleg = Get<int>(r, "ReferenzBelID");
                 Bearbeiter = Get<string>(r, "Bearbeiter");
                 Liefertermin = Get(r, "Liefertermin", DateTime.MinValue);
+                StatusDatum = Get(r, "StatusDatum", DateTime.MinValue);
                 Bruttobetrag = Get<decimal>(r, "Bruttobetrag");
                 FibuHandle = Get<int>(r, "FibuHandle");
                 VKIstInteressent = Get<short>(r, "Interessent") != 0;
@@ -638,6 +641,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Renlarex.OfficeLine.Engine.UserDefinedFieldCollection UserProperties { get; set; } = new Renlarex.OfficeLine.Engine.UserDefinedFieldCollection();
         /// <summary>UserProperty(name) (VB): the value of a user field of the document.</summary>
         public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
+        /// <summary>The setter of the indexed UserProperty in the form the host's callers write it (095).</summary>
+        public void set_UserProperty(string name, object value) => UserProperty[name] = value;
         // read by the EDIFACT tools (013)
         public int A1AdressNummer { get; set; }
         public int AenderungsNummer { get; set; }

@@ -34,6 +34,14 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Auftrag = Verkauf,
         Angebot = Verkauf,
         AbfAuftrag = Verkauf,
+        // names of the pallet code (095): sales and purchase captures, delivery (sales) and receipt (purchase),
+        // and a sales document taken over from picking
+        VerkaufAbf = Verkauf,
+        EinkaufAbf = Einkauf,
+        Eingangslieferungen = Einkauf,
+        Delivery = Verkauf,
+        Receipt = Einkauf,
+        VKUeberlieferung = 4010,
         // additional costs (108): names of the purchase/sales capture and invoicing, none
         SA_Einkauf = Einkauf,
         EKErfassung = Einkauf,
@@ -46,5 +54,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // stock movements of other parties' goods (consumption / receipt)
         Fremdverbrauch = 4300,
         Fremdwareneingang = 4400,
+        // extended print (054): sales documents and orders are sales captures; the banking documents are a capture of their own
+        VKBeleg = Verkauf,
+        BANOpShDokumente = 4500,
+        // names of the RENROZO batches (086): the purchase capture by its number, a new order-related purchase order
+        e4100 = Einkauf,
+        BestellungAuftragsbezogenNeu = Einkauf,
     }
 }

@@ -50,6 +50,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the reservation handlers (042)
         Kombinationsposition = Stkl,
         Vorlauf = 27,
-        Fremdartikelstueckliste = 28
+        Fremdartikelstueckliste = 28,
+        // name of the pallet code (095): the header line of a bill of materials
+        Stuecklistenheader = Stkl
     }
 }

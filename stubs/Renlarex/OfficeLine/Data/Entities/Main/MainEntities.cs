@@ -43,6 +43,15 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
             Chargen = new PpsRessourcenTable<ChargenItem, ChargenSet>(device, "ELBELORChargen", "Mandant", "Artikel", "AuspraegungID", "Charge");
             PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
+            VKBelegePositionen = new VKBelegePositionenRepository(device);
+            EKBelegePositionen = new EKBelegePositionenRepository(device);
+            VKBelegePositionenChargen = new VKBelegePositionenChargenRepository(device);
+            Ansprechpartner = new EntityTable<AnsprechpartnerItem>(device, "ELBELORAnsprechpartner", "Nummer", "Mandant");
+            AnsprechpartnerZuordnung = new EntityTable<AnsprechpartnerZuordnungItem>(device, "ELBELORAnsprechpartnerZuordnung", "Adresse", "Typ", "Mandant");
+            AdressenBelegartenKommunikation = new EntityTable<AdressenBelegartenKommunikationItem>(device, "ELBELORAdressenBelegartenKommunikation", "Adresse", "TypBelegart", "Mandant");
+            AdressenBelegartenEMailZuordnung = new EntityTable<AdressenBelegartenEMailZuordnungItem>(device, "ELBELORAdressenBelegartenEMailZuordnung", "Mandant", "ID");
+            Gruppen = new GruppenTable(device);
+            EmailTexte = new EntityTable<EmailTexteItem>(device, "ELBELOREmailTexte", "Benutzer", "Sprache", "Belegart", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
@@ -79,6 +88,15 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<ArtikelKundenItem> ArtikelKunden { get; }
         public LagerbewegungsartenTable Lagerbewegungsarten { get; }
         public EntityTable<AdressenverweiseItem> Adressenverweise { get; }
+        public VKBelegePositionenRepository VKBelegePositionen { get; }
+        public EKBelegePositionenRepository EKBelegePositionen { get; }
+        public VKBelegePositionenChargenRepository VKBelegePositionenChargen { get; }
+        public EntityTable<AnsprechpartnerItem> Ansprechpartner { get; }
+        public EntityTable<AnsprechpartnerZuordnungItem> AnsprechpartnerZuordnung { get; }
+        public EntityTable<AdressenBelegartenKommunikationItem> AdressenBelegartenKommunikation { get; }
+        public EntityTable<AdressenBelegartenEMailZuordnungItem> AdressenBelegartenEMailZuordnung { get; }
+        public EntityTable<EmailTexteItem> EmailTexte { get; }
+        public GruppenTable Gruppen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
     }
 }

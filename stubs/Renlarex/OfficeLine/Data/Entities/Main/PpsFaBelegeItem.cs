@@ -2,21 +2,29 @@
 // (production order head), read by MainEntities.PpsFaBelege.GetItem(BelID, Mandant).
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
-    public class PpsFaBelegeItem
+    public class PpsFaBelegeItem : EntityItem
     {
         public short Mandant { get; set; }
         public int BelID { get; set; }
         public string Artikelnummer { get; set; }
         public int AuspraegungID { get; set; }
         public string Variante { get; set; }
-        // the same columns under the names with "Value" (read by EntityTable from the column without it)
-        public string ArtikelnummerValue { get; set; }
-        public int AuspraegungIDValue { get; set; }
-        public string VarianteValue { get; set; }
+        // the same columns under the names with "Value" (ZusatztextValue read by EntityTable from the column without it)
+        public string ArtikelnummerValue => Artikelnummer;
+        public int AuspraegungIDValue => AuspraegungID;
+        public string VarianteValue => Variante;
         public string ZusatztextValue { get; set; }
         public string Bezeichnung1 { get; set; }
         public string Bezeichnung2 { get; set; }
         public string Matchcode { get; set; }
         public bool IstBeendet { get; set; }
+        // members the RENROZO batches (086) read: cost centre/unit, planned start, printed flag
+        public string Kostenstelle { get; set; }
+        public string Kostentraeger { get; set; }
+        public System.DateTime? Sollstarttermin { get; set; }
+        public bool IstGedruckt { get; set; }
+        public string KostenstelleValue => Kostenstelle;
+        public string KostentraegerValue => Kostentraeger;
+        public System.DateTime SollstartterminValue => Sollstarttermin ?? System.DateTime.MinValue;
     }
 }

@@ -28,6 +28,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? Druckprozess { get; set; }
         public int DruckprozessValue => Druckprozess ?? 0;
         // 060 (labels): recipient and addresses of the document
+        // the columns the extended print (054) reads, as ...Value (0/empty when NULL)
         public string A0Empfaenger { get; set; }
         public string A0EmpfaengerValue => A0Empfaenger ?? string.Empty;
         public string A0Matchcode { get; set; }
@@ -36,5 +37,35 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? A1AdressNr { get; set; }
         public int A1AdressNrValue => A1AdressNr ?? 0;
         public string SpracheValue => Sprache ?? string.Empty;
+        public string Bearbeiter { get; set; }
+        public string BearbeiterValue => Bearbeiter ?? string.Empty;
+        public int? A0AnsprechpartnerID { get; set; }
+        public int A0AnsprechpartnerIDValue => A0AnsprechpartnerID ?? 0;
+        public int? A1AnsprechpartnerID { get; set; }
+        public int A1AnsprechpartnerIDValue => A1AnsprechpartnerID ?? 0;
+        public int? RechnungAnsprechpartnerID { get; set; }
+        public int RechnungAnsprechpartnerIDValue => RechnungAnsprechpartnerID ?? 0;
+        public DateTime StatusDatumValue => StatusDatum ?? DateTime.MinValue;
+        public string Rechnungsempfaenger { get; set; }
+        public string RechnungsempfaengerValue => Rechnungsempfaenger ?? string.Empty;
+        // the pallet labels (095): process, recipient's matchcode and delivery address
+        public int VorID { get; set; }
+        public string A0MatchcodeValue => A0Matchcode ?? string.Empty;
+        public string A1Anrede { get; set; }
+        public string A1AnredeValue => A1Anrede ?? string.Empty;
+        public string A1Name1 { get; set; }
+        public string A1Name1Value => A1Name1 ?? string.Empty;
+        public string A1Name2 { get; set; }
+        public string A1Name2Value => A1Name2 ?? string.Empty;
+        public string A1Zusatz { get; set; }
+        public string A1ZusatzValue => A1Zusatz ?? string.Empty;
+        public string A1Strasse { get; set; }
+        public string A1StrasseValue => A1Strasse ?? string.Empty;
+        public string A1PLZ { get; set; }
+        public string A1PLZValue => A1PLZ ?? string.Empty;
+        public string A1Ort { get; set; }
+        public string A1OrtValue => A1Ort ?? string.Empty;
+        public string A1Land { get; set; }
+        public string A1LandValue => A1Land ?? string.Empty;
     }
 }
