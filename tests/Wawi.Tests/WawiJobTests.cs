@@ -175,6 +175,40 @@ namespace Wawi.Tests
             }
         }
 
+        private static Row Ebene(string ebene, string kundenbereich, string kontor, string zentrale, string intZentrale, int adresse = 0)
+        {
+            var row = new Row();
+            foreach (var (name, value) in new (string, object)[] { ("Adressnummer", adresse), ("Ebene", ebene), ("Kundennummer", adresse == 0 ? "" : "D100"), ("KundeMatchcode", ""),
+                         ("intZentrale", intZentrale), ("Zentrale", zentrale), ("Kontor", kontor), ("Kundenbereich", kundenbereich), ("Gruppe", ""), ("KontorMatchcode", ""),
+                         ("KundenbereichMatchcode", ""), ("ZentraleMatchcode", ""), ("intZentraleMatchcode", ""), ("activeFlag", ""), ("Parent", "") })
+                row.Fill(name, value);
+            return row;
+        }
+
+        // KH-04: dropping customer D100 on the customer area B2 of Kontor K2 moves its address there; a customer takes no sub-levels,
+        // a Kontor does not go into a customer area, levels of different kinds do not move together and copying is refused.
+        [Fact]
+        public void DragDrop_MovesAndRefusesByLevel()
+        {
+            using (var man = WawiDatabase.Open(WawiDatabase.NewFile("kundenhierarchie.sql")))
+            {
+            var service = new KundenhierarchieDragDropService();
+            var kunde = Ebene("Kunde", "D100", "K9", "Z9", "I9", 7001);
+            var bereich = Ebene("Kundenbereich", "B2", "K2", "Z2", "I2");
+            var ok = service.Drop(new TreeDragDropRequest { DragDropType = DragDropType.Move, TargetRow = bereich, SourceRows = new RowSet { kunde } });
+            Assert.True(ok.Success, ok.Error);
+            Assert.Equal("K2", ok.SourceRows[0].GetValue<string>("Kontor"));
+            Assert.Equal("Z2", ok.SourceRows[0].GetValue<string>("Zentrale"));
+
+            Assert.False(service.Drop(new TreeDragDropRequest { DragDropType = DragDropType.Move, TargetRow = kunde, SourceRows = new RowSet { bereich } }).Success);
+            Assert.False(service.Drop(new TreeDragDropRequest { DragDropType = DragDropType.Move, TargetRow = bereich, SourceRows = new RowSet { Ebene("Kontor", "", "K3", "Z2", "I2") } }).Success);
+            Assert.False(service.Drop(new TreeDragDropRequest { DragDropType = DragDropType.Move, TargetRow = Ebene("Kontor", "", "K2", "Z2", "I2"), SourceRows = new RowSet { kunde, bereich } }).Success);
+            Assert.False(service.Drop(new TreeDragDropRequest { DragDropType = DragDropType.Copy, TargetRow = bereich, SourceRows = new RowSet { kunde } }).Success);
+            var adresse = man.MainDevice.QueryFirstOrDefault<dynamic>("select USER_Kunde, USER_Kontor, USER_Zentrale, USER_intZentrale from ELBELORAdressen where Mandant = 1 and Adresse = 7001");
+            Assert.Equal(new[] { "B2", "K2", "Z2", "I2" }, new[] { (string)adresse.USER_Kunde, (string)adresse.USER_Kontor, (string)adresse.USER_Zentrale, (string)adresse.USER_intZentrale });
+            }
+        }
+
         // PZA-01 (app 91), MUT-04 (app 96), KH-05 (app 55): the licence edits end at the licence library's refusal (the
         // calls return without a message, the licence read behind each edit is refused).
         [Fact]
