@@ -87,6 +87,32 @@ namespace Wawi2.Tests
             }
         }
 
+        // BST-03: a trade kit on the order confirmation: the form step lists the kit's elements of the selected position
+        // (as JSON for the form), the document step removes the elements the form did not keep; an unselected
+        // position is left alone.
+        [Fact]
+        public void Handelsstueckliste_FormThenDocument()
+        {
+            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegsteuerung.sql")))
+            {
+                var handler = new GarritixHandler();
+                var auftrag = Load(man, Erfassungsart.Verkauf, 1);
+                foreach (var p in auftrag.Positionen) { p.Stuecklistentyp = Stuecklistentyp.Handel; p.InitializeStuecklistenelement("K-1", 0, 3); }
+                auftrag.Positionen[0].Bag.ShortValues["IsSelected"] = -1;
+                auftrag.Positionen[1].Bag.ShortValues["IsSelected"] = 0;
+
+                Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyServiceCall(man, L.Beleg_Service_Call, auftrag, "belnetorBelegPositionStuecklistePrepareForm")));
+                var json = auftrag.Positionen[0].GARRITIXProperties.StringValues["abaErwBelegStrgHSLElementeJson"];
+                Assert.Contains("\"Artikelnummer\":\"K-1\"", json);
+                Assert.Contains("\"PosArtikelnummer\":\"A-100\"", json);
+                Assert.False(auftrag.Positionen[1].GARRITIXProperties.ExistParameter("abaErwBelegStrgHSLElementeJson"));
+
+                Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyServiceCall(man, L.Beleg_Service_Call, auftrag, "belnetorBelegPositionStuecklistePrepareBeleg")));
+                Assert.Equal("K-1", auftrag.Positionen[0].StuecklisteDeleted.Single().Artikelnummer);
+                Assert.Empty(auftrag.Positionen[1].StuecklisteDeleted);
+            }
+        }
+
         // BST-04: on the FiBu hand-over of an invoice the posting date is moved to the end of its month (mode 4
         // 'Monatsende'); without the mode the hand-over keeps the document date.
         [Fact]

@@ -100,3 +100,6 @@ ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextRTF varchar(255)
 GO
 UPDATE ELBELOREKBelegePositionen SET USER_UrsprungsID = 301, USER_ZubehoerID = 0, USER_ZubehoerKennung = 1024, USER_ZubehoerText = '', USER_ZubehoerTextHTML = '', USER_ZubehoerTextRTF = '' WHERE Mandant = 1 AND BelPosID = 301
 GO
+-- BST-03: the display text of "no variant" that the trade-kit form lists with each element
+INSERT INTO ELBELORVariantenAnzeigeTexte (Mandant, AuspraegungID, AuspraegungText) VALUES (1, 0, '')
+GO
