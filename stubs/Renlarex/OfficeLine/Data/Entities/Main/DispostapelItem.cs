@@ -17,9 +17,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public DateTime BestellterminValue => Bestelltermin ?? default(DateTime);
         public bool Gebindefaktor { get; set; }
         public bool Mindestbestellmenge { get; set; }
-        public DateTime DispoterminValue => Dispotermin ?? DateTime.MinValue;
         public int DispowocheValue => Dispowoche ?? 0;
-        public DateTime BestellterminValue => Bestelltermin ?? DateTime.MinValue;
         public int BestellwocheValue => Bestellwoche ?? 0;
     }
 }
