@@ -178,7 +178,8 @@ namespace SqlServerStandIn
         {
             if (a is string t && t.Length >= 10 && t[4] == '-' && t[7] == '-' && DateTime.TryParse(t, CultureInfo.InvariantCulture, DateTimeStyles.None, out var d))
                 return Format(d.AddDays(n));
-            if (a is long l) return l + n;
+            if (a is long || a is int || a is short || a is byte) return Convert.ToInt64(a, CultureInfo.InvariantCulture) + n;
+            if (a is decimal m) return m + n;
             return Convert.ToDouble(a, CultureInfo.InvariantCulture) + n;
         }
 

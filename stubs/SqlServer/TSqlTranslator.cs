@@ -39,6 +39,8 @@ namespace SqlServerStandIn
         private static readonly Regex InfoSchemaColumns = new Regex(@"\bINFORMATION_SCHEMA\.COLUMNS\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         // a parameter plus/minus a whole number (@liefertermin - 1): days when the parameter is a date (SQLite would subtract from the text)
+        // batch variables (DECLARE, SET @v =, SELECT @v =) keep T-SQL's arithmetic: the batch runs them itself
+        private static readonly Regex VariableStatement = new Regex(@"\bDECLARE\b|\bSET\s+@\w+\s*=|\bSELECT\s+@\w+\s*=", Opt);
         private static readonly Regex ParamPlusNumber = new Regex(@"(?<![*/%]\s*)(?<![\w.@])(@\w+)\s*([-+])\s*(\d+)\b(?!\s*[*/%.(])", Opt);
         // datetime minus days as the last argument of DATEDIFF: DATEDIFF(WEEK, 0, MIN(d)-1) (SQLite would subtract from the text)
         private static readonly Regex DateDiffMinusDays = new Regex(@"(\bDATEDIFF\s*\(\s*\w+\s*,\s*[^,()]+,\s*)((?:MIN|MAX)\s*\(\s*[\w.\[\]]+\s*\)|[\w.\[\]]+)\s*-\s*(\d+)(?=\s*\))", Opt);
@@ -97,7 +99,7 @@ namespace SqlServerStandIn
             code = FormatCall.Replace(code, "TSQL_FORMAT(");
             code = OffsetFetch.Replace(code, "LIMIT $2 OFFSET $1");
             code = Dbts.Replace(code, "(SELECT DBTS_BLOB(v) FROM __dbts)");
-            code = ParamPlusNumber.Replace(code, "TSQL_ADD($1, $2$3)");
+            if (!VariableStatement.IsMatch(code)) code = ParamPlusNumber.Replace(code, "TSQL_ADD($1, $2$3)");
             code = RewriteDateDiffDays(code);
             code = RewriteConvert(code);
             code = RewriteCast(code);
