@@ -135,8 +135,8 @@ namespace Telrirel.Tests
         {
             using (var man = TestHost.Open(TestHost.NewFile(Seed)))
             {
-                var stapel = man.MainDevice.Entities.Dispostapel.Create(man.Id, "DS1");
-                var pos = man.MainDevice.Entities.DispostapelPositionen.Create(man.Id, 1);
+                var stapel = man.MainDevice.Entities.Dispostapel.Create("DS1", 0, man.Id);
+                var pos = man.MainDevice.Entities.DispostapelPositionen.Create(1, man.Id);
                 pos.WKz = "EUR";
                 pos.SetArtikel(man, stapel, "", "A-100", 0);
                 Assert.Equal("K200", pos.Lieferant);
