@@ -154,9 +154,11 @@ namespace belnetor.Shared.Data
         /// (equalsOperators).
         /// </summary>
         public static string GetSqlInsertString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false,
-            string identityColumn = null, bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true, bool ignoreRowVersion = false) where T : new()
+            string identityColumn = null, bool useTransaction = false, string skipProperties = null, string exceptColumns = null, bool equalsOperators = true, bool ignoreRowVersion = false,
+            string readOnlyProperties = null, bool storeIdentityID = false) where T : new()
         {
-            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, skipProperties, exceptColumns, ignoreRowVersion ? "Timestamp" : null);
+            // readOnlyProperties (088's name) are left out like ignoreProperties; storeIdentityID: the caller reads SCOPE_IDENTITY() itself
+            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, skipProperties, exceptColumns, ignoreRowVersion ? "Timestamp" : null, readOnlyProperties);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Insert");
@@ -201,9 +203,10 @@ namespace belnetor.Shared.Data
             return sql;
         }
         public static string GetSqlUpdateString<T>(this IDbConnection conn, IDbTransaction trans, string tableName, string clause, string ignoreProperties = null, bool cache = false,
-            string identityColumn = null, bool useTransaction = false, bool ignoreRowVersion = false) where T : new()
+            string identityColumn = null, bool useTransaction = false, bool ignoreRowVersion = false, string readOnlyProperties = null, bool updateByNames = false) where T : new()
         {
-            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null);
+            // readOnlyProperties (088's name) are left out like ignoreProperties; columns are always set by name (updateByNames)
+            ignoreProperties = IgnoreList(ignoreProperties, identityColumn, ignoreRowVersion ? "Timestamp" : null, readOnlyProperties);
             if (cache)
             {
                 var cachedSql = _cache.Get(typeof(T), tableName + "_Update");

@@ -33,10 +33,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data
         private static readonly string SqlIgnoreProperties = string.Join(
           ",",
           AnalysenMerkmaleBaseItem.IgnorePropertiesStammdaten,
-          nameof(AnalysenMerkmaleBaseItem.Vererbbar),
-          nameof(AnalysenMerkmaleBaseItem.MDE),
-          nameof(AnalysenMerkmaleBaseItem.MitBelegdruck),
-          nameof(AnalysenMerkmaleBaseItem.ArtMerkmal));
+          nameof(belnetor.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleItem.Vererbbar),
+          nameof(belnetor.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleItem.MDE),
+          nameof(belnetor.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleItem.MitBelegdruck),
+          nameof(belnetor.RENROZO.ChargenAnalysen.Entities.ArtikelAnalysenMerkmaleItem.ArtMerkmal));
 
         private static readonly string SqlReadOnlyProperties = AnalysenMerkmaleBaseItem.SqlReadOnlyProperties;
 
