@@ -59,7 +59,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Print
                 // The document comes from the parameter bag as an interop wrapper and is unwrapped
                 // to the engine object.
                 Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg aBeleg = (Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg)cntxEngineLoc.ParameterBag.ObjectValues["Print" + belegType + "Beleg"];
-                Renlarex.OfficeLine.Wawi.BelegEngine.Beleg aktuellerBeleg = aBeleg.GetRealObject;
+                Renlarex.OfficeLine.Wawi.BelegEngine.Beleg aktuellerBeleg = aBeleg.GetRealObject();
 
                 // When the configured print mode excludes the add-in for this document, the
                 // handler returns true and leaves the tables untouched.

@@ -75,7 +75,7 @@ namespace DAO
             _changed.Clear();
         }
 
-        public void Update(int updateType = 1, bool force = false)
+        public void Update(int UpdateType = 1, bool Force = false)
         {
             if (_changed.Count == 0) return;
             if (_table == null) throw new InvalidOperationException("The recordset has no table to update.");

@@ -9,6 +9,9 @@ namespace DAO
         private readonly Database _db;
         internal TableDefs(Database db) { _db = db; }
 
+        /// <summary>The tables are read from the file on each lookup: nothing to refresh.</summary>
+        public void Refresh() { }
+
         public TableDef this[object item]
         {
             get
@@ -19,7 +22,7 @@ namespace DAO
                     cmd.Parameters.AddWithValue("$n", Convert.ToString(item));
                     var name = cmd.ExecuteScalar() as string;
                     if (name == null) throw new COMException("Item not found in this collection.", 3265);
-                    return new TableDef(name);
+                    return new TableDef(_db, name);
                 }
             }
         }

@@ -3,6 +3,7 @@ using Renlarex.OfficeLine.Data;
 using belnetor.OfficeLine.Integration.Print;
 using belnetor.Sage100.Wawi.Zusatzkosten.Entities;
 using belnetor.Sage100.Wawi.Zusatzkosten.Helper;
+using BasicFunctions = belnetor.Sage100.Wawi.Zusatzkosten.Helper.BasicFunctions;
 
 namespace belnetor.Sage100.Wawi.Zusatzkosten.Print.DataAccess
 {
@@ -15,9 +16,9 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Print.DataAccess
         {
             StringBuilder SQL = new StringBuilder();
 
-            // The data source name comes from the print engine for the mode without price finding,
+            // The data source name comes from the print engine for its temp-table mode (where Clear/Update read),
             // not from a fixed table name.
-            SQL.AppendFormat(" INSERT INTO {0} ( ", printEngine.DataSourceNameEkVk("AbaPrintZusatzkosten", abaEnum.DataSourceModus.ohnePreisfindung));
+            SQL.AppendFormat(" INSERT INTO {0} ( ", printEngine.DataSourceNameEkVk("AbaPrintZusatzkosten", abaEnum.DataSourceModus.TemporaereTabelle));
             // The same template serves as both column list and parameter list. With "" it gives
             // "ConnID , ID, ...", and with "@" it gives "@ConnID , @ID, ...", so the two lists
             // always stay in the same order.

@@ -14,7 +14,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Print.DataAccess
         {
             StringBuilder SQL = new StringBuilder();
 
-            SQL.AppendFormat(" INSERT INTO {0} ( ", printEngine.DataSourceNameEkVk("AbaPrintZusatzkostenSplit", abaEnum.DataSourceModus.ohnePreisfindung));
+            SQL.AppendFormat(" INSERT INTO {0} ( ", printEngine.DataSourceNameEkVk("AbaPrintZusatzkostenSplit", abaEnum.DataSourceModus.TemporaereTabelle));
             // Column and parameter lists come from the same template, so they cannot drift out of
             // order.
             SQL.Append(string.Format(SqlInsertCommandTemplate(), ""));

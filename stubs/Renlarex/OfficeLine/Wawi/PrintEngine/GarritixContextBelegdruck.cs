@@ -23,6 +23,10 @@ namespace Renlarex.OfficeLine.Wawi.PrintEngine
         public DateTime InfodruckDatum { get; set; }
         public int CurrentTableItemIndex { get; set; }
         public bool IstPrepareInfoDruck { get; set; }
+        /// <summary>Date before which older info-print rows are deleted (the foot-text lists of a direct invoice).</summary>
+        public DateTime InfodruckDatumDelete { get; set; }
+        /// <summary>The sub data sources the report uses (the handlers add theirs).</summary>
+        public System.Collections.Generic.List<string> UsedSubDataSources { get; set; } = new System.Collections.Generic.List<string>();
         /// <summary>The document is printed in a translation (another language than the company's).</summary>
         public bool IstUebersetzung { get; set; }
     }
