@@ -307,7 +307,7 @@ Public Class GesamtFM
 
         ' Rounded to the article's stock decimals. Unlike material postings, a zero quantity is
         ' still returned and saved.
-        rm.Menge = Renlarex.Core.Tools.Mathematic.Round(rm.Menge, _man.MainDevice.Lookup.GetInt16("DezimalstellenLager", "ELBELORArtikel", "Mandant = " & _man.Id & " AND Artikelnummer = " & Renlarex.Core.Tools.SqlStrings.ToSqlString(beleg.Artikelnummer), 0))
+        rm.Menge = Renlarex.OfficeLine.Shared.Mathematic.Round(rm.Menge, _man.MainDevice.Lookup.GetInt16("DezimalstellenLager", "ELBELORArtikel", "Mandant = " & _man.Id & " AND Artikelnummer = " & Renlarex.Core.Tools.SqlStrings.ToSqlString(beleg.Artikelnummer), 0))
         ' Overrides the branch values, so MengeGut always equals the rounded Menge.
         rm.MengeGut = rm.Menge
         rm.Lagerplaetze = New LagerPositionCollection

@@ -1255,6 +1255,9 @@ Public Class GesamtRueckmeldung
         Beides = 5
         NurZeit = 6
         Hauptmenge = 7
+        ' the names 155 GesamtFM gives: once (full quantity if nothing booked yet), the open remainder
+        Einmal = IstGleichSollBeiNichtVorhandenerRueckmeldung
+        Standard = RestZuSoll
     End Enum
 
 End Class

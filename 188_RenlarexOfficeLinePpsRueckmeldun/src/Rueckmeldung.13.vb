@@ -41,6 +41,9 @@ Partial Public Class Rueckmeldung
         ' the names another engine version gives the receipt kinds (034)
         Lagerfertig = 4
         EDIT = 5
+        ' the names 155 GesamtFM gives: no receipt (unset), receipt with the total completion
+        Keine = 0
+        Zugang = BeiGesamtRueckmeldung
     End Enum
 
 #End Region

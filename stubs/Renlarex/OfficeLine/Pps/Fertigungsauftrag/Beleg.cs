@@ -60,6 +60,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public int VerursacherHandle { get; set; }
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
+        /// <summary>The value of the user-defined field <paramref name="name"/>.</summary>
+        public object UserDefinedField(string name) => UserDefinedFields[name]?.Value;
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         /// <summary>Values the caller carries with the order (the host keeps them, nothing reads them).</summary>
         public ParameterBag Bag { get; set; }
