@@ -17,6 +17,9 @@ using belnetor.Sage100.Wawi.RENROZO.Paletten;
 using belnetor.Shared.Data;
 using ChargeItem = belnetor.RENROZO.Chargen.ChargeItem;
 using FreigabeCommandItem = belnetor.RENROZO.Chargen.FreigabeCommandItem;
+using ChargeData = belnetor.RENROZO.Chargen.ChargeData;
+using FreigabeStatusData = belnetor.RENROZO.Chargen.FreigabeStatusData;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Freigaben
 {
