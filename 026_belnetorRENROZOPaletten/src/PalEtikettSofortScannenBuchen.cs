@@ -12,6 +12,9 @@ namespace belnetor.RENROZO.Paletten
         // names of 095: book at once; per workstation of abaPalettenArbeitsplaetze; per PPS workstation (ELBELORPpsArbeitsplaetze)
         SofortBuchen = SofortScannenUndBuchen,
         SofortBuchen_AP_abaPalettenArbeitsplaetze = SofortScannenAusArbeitsplatz,
-        SofortBuchen_AP_ELBELORPpsArbeitsplaetze = 5
+        SofortBuchen_AP_ELBELORPpsArbeitsplaetze = 5,
+        // names of 090: book always; book only at the last production work place
+        BestandsBuchung = SofortScannenUndBuchen,
+        BestandsBuchungAmLetztenProduktionsarbeitsplatz = SofortScannenAusArbeitsplatz
     }
 }

@@ -93,6 +93,8 @@ namespace belnetor.RENROZO.Paletten
 
         [SqlIgnoreProperty]
         public LadungstraegerCollection LadungstraegerCol { get; set; } = new LadungstraegerCollection();
+        /// <summary>The pallet's load carrier (not a layer separator), or null.</summary>
+        public LadungstraegerItem Ladungstraeger => LadungstraegerCol.FirstOrDefault(lt => lt.Typ == Ladungstraegertyp.Ladungstraeger);
 
         [SqlIgnoreProperty]
         public string CollectionKey => GetCollectionKey(Versandeinheit, Belegjahr);

@@ -31,6 +31,8 @@ namespace belnetor.RENROZO.Paletten
         VkKomiAbg = Kommissionierung,
         Beleg = 19,
         MovePalette = 20,
-        AfterMovePalette = 21
+        AfterMovePalette = 21,
+        // name of 090: units booked by a production feedback
+        RueckmeldungArtikel = Produktion
     }
 }

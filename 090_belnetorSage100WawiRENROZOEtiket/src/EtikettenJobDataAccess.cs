@@ -5,7 +5,6 @@ using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Engine;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Pps.Data;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 

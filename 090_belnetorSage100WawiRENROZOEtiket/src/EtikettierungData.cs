@@ -1,3 +1,5 @@
+using ArbeitsplatzEtikettierungStatus = belnetor.Sage100.Wawi.RENROZO.Etikettierung.EtikettierungStatus;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 using belnetor.RENROZO;
 using belnetor.RENROZO.Paletten;
 using belnetor.Shared.Data;

@@ -8,7 +8,11 @@ using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern.Helper;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
+using ChargeData = belnetor.Shared.Data.ChargeData;
+using SeriennummerData = belnetor.Shared.Data.SeriennummerData;
+using ChargeGeneratorsFactory = belnetor.Sage100.Wawi.RENROZO.Chargen.Helper.ChargeGeneratorsFactory;
+using SeriennummerGeneratorsFactory = belnetor.Sage100.Wawi.RENROZO.Seriennummern.Helper.SeriennummerGeneratorsFactory;
 using belnetor.Sage100.Wawi.RENROZO.Verarbeitung;
 using belnetor.Shared;
 using belnetor.Shared.Data;
@@ -525,7 +529,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
                 this.PalettenManager.SetLadungstraeger(this.Mandant.MainDevice.RealConnection(), this.Mandant.MainDevice.RealTransaction(), this.Mandant.Id, pal, item.Ladungstraeger);
             else
             {
-                PaletteDataFunctions.InitLadungstraegerRowe(this.Mandant.MainDevice.RealConnection(), this.Mandant.MainDevice.RealTransaction(), this.Mandant.Id, item.BelId, pal);  
+                PaletteDataFunctions.InitLadungstraegerCyreren(this.Mandant.MainDevice.RealConnection(), this.Mandant.MainDevice.RealTransaction(), this.Mandant.Id, item.BelId, pal);  
             }
             if (pal.Ladungstraeger != null) newPal.SetLadungstraeger(pal.Ladungstraeger);
         } // SetLadungstraeger

@@ -10,7 +10,11 @@ using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Pps;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern.Helper;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
+using ChargeData = belnetor.Shared.Data.ChargeData;
+using SeriennummerData = belnetor.Shared.Data.SeriennummerData;
+using ChargeGeneratorsFactory = belnetor.Sage100.Wawi.RENROZO.Chargen.Helper.ChargeGeneratorsFactory;
+using SeriennummerGeneratorsFactory = belnetor.Sage100.Wawi.RENROZO.Seriennummern.Helper.SeriennummerGeneratorsFactory;
 using belnetor.Sage100.Wawi.RENROZO.Verarbeitung;
 using belnetor.Shared;
 using belnetor.Shared.Data;
@@ -21,6 +25,7 @@ using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Shared;
 using ChargeItem = belnetor.RENROZO.Chargen.ChargeItem;
 using SeriennummerItem = belnetor.RENROZO.Seriennummern.SeriennummerItem;
+using VerarbeitungModusItem = belnetor.Sage100.Wawi.RENROZO.Etikettierung.TableImport.TableImportVerarbeitungMode;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung.TableImport
 {

@@ -19,6 +19,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
 using static belnetor.Sage100.Integration.MandantExtensions;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
 {

@@ -8,6 +8,7 @@ using belnetor.Shared.Data;
 using Dapper;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
+using belnetor.Sage100.Wawi.Etikettierung;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Print
 {

@@ -51,6 +51,11 @@ namespace belnetor.Shared.FromSage
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
         BasisMenge = Basismenge,
-        UZ = Lagermenge
+        UZ = Lagermenge,
+        // names of the labelling (090): the trade unit of a shipping unit counts in the stock unit
+        BasisEinheit = Basismenge,
+        VerkaufsEinheit = Verkaufsmenge,
+        VerpackungsEinheit = Verpackungsmenge,
+        Handelseinheit = Lagermenge
     }
 }

@@ -9,6 +9,7 @@ using belnetor.RENROZO.Chargen;
 using belnetor.Shared;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.MengenPosition
 {

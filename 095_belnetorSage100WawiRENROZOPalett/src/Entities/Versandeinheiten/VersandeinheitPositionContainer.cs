@@ -9,6 +9,7 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten
 {

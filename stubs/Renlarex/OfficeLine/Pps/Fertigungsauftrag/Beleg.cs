@@ -250,6 +250,14 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 pc.AppendInParameter("man", typeof(short), _mandant.Id);
                 pc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
                 pc.ExecuteNonQuery();
+                foreach (var f in p.UserDefinedPropertiesChanged)
+                {
+                    var uc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelegePositionen SET " + f.Key + " = @v WHERE Mandant = @man AND BelPosID = @pos");
+                    uc.AppendInParameter("v", f.Value?.GetType() ?? typeof(string), f.Value);
+                    uc.AppendInParameter("man", typeof(short), _mandant.Id);
+                    uc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
+                    uc.ExecuteNonQuery();
+                }
             }
             var dv = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("DELETE FROM ELBELORPpsFaBelegeBedarfVerursacher WHERE Mandant = @man AND BelID = @id");
             dv.AppendInParameter("man", typeof(short), _mandant.Id);

@@ -36,7 +36,16 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             Schwundart = r.GetString("Schwundart");
             Schwund = r.GetDecimal("Schwund");
             Dimensionstext = r.GetString("Dimensionstext");
+            RessourceNummerAG = r.GetString("RessourceNummerAg");
         }
+
+        /// <summary>The work place of an operation position (AG).</summary>
+        public string RessourceNummerAG { get; set; } = string.Empty;
+
+        /// <summary>User fields set on the position, written to its row by Beleg.Save.</summary>
+        public Dictionary<string, object> UserDefinedPropertiesChanged { get; } = new Dictionary<string, object>();
+
+        public void set_UserDefinedProperty(string name, object value) => UserDefinedPropertiesChanged[name] = value;
 
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }
