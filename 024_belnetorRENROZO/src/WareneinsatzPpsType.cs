@@ -5,6 +5,8 @@ namespace belnetor.RENROZO
     /// </summary>
     public enum WareneinsatzPpsType : short
     {
-        Pps = 1
+        Pps = 1,
+        // the queue of the serial-number goods usage (094 RebuildWareneinsatzPpsJob)
+        PpsSeriennummer = 2
     }
 }

@@ -6,6 +6,8 @@ namespace belnetor.RENROZO.Paletten
     public enum Ladungstraegertyp
     {
         Ladungstraeger = 0,
-        Lagentrenner = 1
+        Lagentrenner = 1,
+        // name of 094 (applicator import): a plain load carrier
+        Typ1_Normal = Ladungstraeger
     }
 }

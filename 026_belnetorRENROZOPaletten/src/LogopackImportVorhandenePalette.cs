@@ -6,6 +6,8 @@ namespace belnetor.RENROZO.Paletten
     public enum LogopackImportVorhandenePalette
     {
         None = 0,
-        Overwrite = 1
+        Overwrite = 1,
+        // name of 094 (applicator import)
+        Aktualisieren = Overwrite
     }
 }

@@ -33,6 +33,11 @@ namespace belnetor.RENROZO.Paletten
         public bool IstInBestand { get; set; }
         public bool IstScanVerarbeitet { get; set; }
         public bool IstVerarbeitet2Fertigmeldung { get; set; }
+        // columns of abaPaletten the applicator import (094) sets
+        public int? SchichtID { get; set; }
+        public string RFID { get; set; }
+        public bool IstAnbruchPalette { get; set; }
+        public string Langtext { get; set; }
         public bool Aktiv { get; set; } = true;
         public bool IstGeloescht { get; set; }
         public decimal? Nettogewicht { get; set; }

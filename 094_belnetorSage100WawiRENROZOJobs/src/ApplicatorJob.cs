@@ -20,6 +20,7 @@ using System.Data;
 using System.Linq;
 using System.Text;
 using belnetor.RENROZO.Paletten;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Jobs
 {
