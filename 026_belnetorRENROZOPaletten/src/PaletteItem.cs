@@ -99,6 +99,7 @@ namespace belnetor.RENROZO.Paletten
         [SqlIgnoreProperty]
         public LadungstraegerCollection LadungstraegerCol { get; set; } = new LadungstraegerCollection();
         /// <summary>The pallet's load carrier (not a layer separator), or null.</summary>
+        [SqlIgnoreProperty]
         public LadungstraegerItem Ladungstraeger => LadungstraegerCol.FirstOrDefault(lt => lt.Typ == Ladungstraegertyp.Ladungstraeger);
 
         [SqlIgnoreProperty]

@@ -61,6 +61,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Verarbeitung
                 pal.IstVerarbeitet2Fertigmeldung = ModeVerarbeitung == 1;
                 pal.GescanntDatum = DateTime.Now;
                 RueckmeldungProvider.SaveRueckmeldungen(Mandant, rueckmeldungen);
+                palettenManager.Prepare();
                 palettenManager.Execute();
             }
             catch (Exception ex)

@@ -61,3 +61,9 @@ UPDATE ELBELORArtikel SET USER_StckLage = 12, USER_MengeartHandelseinheit = 0, U
 GO
 UPDATE ELBELORArtikelVarianten SET USER_GewichtBasisNetto = 0.5, USER_GewichtBasisBrutto = 0.55 WHERE Mandant = 1 AND Artikelnummer = 'K-100' AND AuspraegungID = 0
 GO
+-- Shift numbers drawn so far (shifts 1 and 2 of rnz-seed.sql), for the automatic shift change (094, RNZ-32).
+INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('abaSchicht', 1, 2)
+GO
+-- Feedback numbers drawn so far (the feedbacks of rnz-seed.sql), for the PPS processing of shipping units (RNZ-35).
+INSERT INTO USysTan (Name, Mandant, Wert) SELECT 'ELBELORPpsRueckmeldungen', 1, MAX(RueckmeldungID) FROM ELBELORPpsRueckmeldungen
+GO
