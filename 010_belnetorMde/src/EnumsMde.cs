@@ -44,7 +44,11 @@ namespace belnetor.Mde
         Standard = 0,
         Default = Standard,
         Archiv = 1,
-        Historie = 2
+        Historie = 2,
+        // names of 074: the MDE (standard) tables; a document saved again under new keys / added
+        Mde = Standard,
+        NewKeys = Standard,
+        Add = Standard
     }
 
     public static class UserFields
@@ -104,6 +108,8 @@ namespace belnetor.Mde
         /// assume they are contiguous.
         /// </summary>
         MdeStuecklistenTypPpsRessourcenliste = 11,
+        // name of 074 (MdeBuildAbf: a bill of materials with sub positions)
+        Stueckliste = MdeStuecklistenTypProduktion
     }
 
     /// <summary>
@@ -180,6 +186,9 @@ namespace belnetor.Mde
 
         NullPositionenLoeschenEK = 250200453,
         NullPositionenLoeschenVK = 250200454,
+        // names of 074 (MdeBuildAbf.RemoveEmptyPositions: remove every empty position)
+        EkUniversalimportBelegUebernehmen = NullPositionenLoeschenEK,
+        VkUniversalimportBelegUebernehmen = NullPositionenLoeschenVK,
 
         BearbeiterEK = 250200455,
         BearbeiterVK = 250200456,
@@ -279,6 +288,8 @@ namespace belnetor.Mde
         Vaterpalette = VersandeinheitVerbund,
         KomPalette = VersandeinheitSortenrein,
         Mischpalette = VersandeinheitMisch,
+        // name of 074 (MdeBuildAbf: shipping printer, step 7 label)
+        EtiketteSchritt7Versand = Verkauf
     }
 
     /// <summary>
@@ -374,7 +385,9 @@ namespace belnetor.Mde
     {
         None = 0,
         Beleg = 1,
-        Position = 2
+        Position = 2,
+        // name of 074 (MdeBuildBase: lock the target positions by quantity)
+        BelegMenge = Position
     }
 
     /// <summary>
@@ -396,6 +409,8 @@ namespace belnetor.Mde
         Artikelnummer = Artikel,
         Position = Artikel,
         EmptyPosition = InventurEmptyLagerplatz,
+        // name of 074 (MdeBuildPpsGfm: the production order's reference number scanned as article line)
+        PpsReferenzNummer = Artikel
     }
 
     /// <summary>
@@ -473,7 +488,16 @@ namespace belnetor.Mde
     {
         None = 0,
         InBearbeitung = 1,
-        Abgeschlossen = 2
+        Abgeschlossen = 2,
+        // names of 074/075/077 (picking status of the target document): prepared / released / continued by
+        // the device (today or next day) / complete, ended / deleted
+        Predefined = None,
+        Freigegeben = None,
+        Geloescht = None,
+        PersonalisiertMitFortsetzen = InBearbeitung,
+        ErstellungNächsterTag = InBearbeitung,
+        Komplett = Abgeschlossen,
+        Beendet = Abgeschlossen
     }
 
     /// <summary>
@@ -500,7 +524,9 @@ namespace belnetor.Mde
         SourceBelegToSollBeleg = 3,
         VorbereiteterBelegToSollBeleg = 4,
         SourceBelegToSollBelegWithAllDetails = 5,
-        VorbereiteterBelegToSollBelegWithAllDetails = 6
+        VorbereiteterBelegToSollBelegWithAllDetails = 6,
+        // name of 074 (MdeBuildBase: the default)
+        OwnTransaction = SourceBelegToIstBeleg
     }
 
     /// <summary>
@@ -520,7 +546,9 @@ namespace belnetor.Mde
         NeuerBeleg = None,
         Fortsetzen = Vorgang,
         Sammeln = Sollbeleg,
-        SammelnDatumAbgleich = SollbelegProTag
+        SammelnDatumAbgleich = SollbelegProTag,
+        // name of 074 (MdeBuildAbf: remainder list of the target document)
+        Resteliste = Sollbeleg
     }
 
     public enum ZuschlagMode : short

@@ -456,7 +456,7 @@ namespace belnetor.Mde
 	public class MdeBelegartenFreigabeEinstellungenArtikelItem
 	{
 		public string Kennzeichen { get; set; }
-		public short Mandant { get; set; }
+		public short? Mandant { get; set; }
 		public string Artikelgruppe { get; set; }
 		public string Artikelnummer { get; set; }
 		public string AuspraegungId { get; set; }

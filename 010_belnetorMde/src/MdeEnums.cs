@@ -10,6 +10,12 @@ namespace belnetor.Mde
         VorbereiteterBeleg = 2,
         IstBelegZielbelegDrucken = 3,
         VorbereiteterBelegZielbelegDrucken = 4,
+        // names of 074 (MdeBuildBase.Printing): no print / the captured document / the captured document when
+        // the target is printed / the prepared document when the target is printed
+        KeinDruck = None,
+        VerarbeitungDruck = IstBeleg,
+        ZielbelegDruck = IstBelegZielbelegDrucken,
+        ZielbelegDruckMitKeinemOderHandeingabeBeleg = VorbereiteterBelegZielbelegDrucken,
     }
 
     public enum Bedingung

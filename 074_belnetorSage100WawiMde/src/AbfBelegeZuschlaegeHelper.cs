@@ -3,6 +3,8 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.Shared.RealTimeData.Common.Devices;
 using System.Linq;
+using belnetor.Mde;
+using Renlarex.Core.Tools;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Data;
 
@@ -13,6 +15,17 @@ namespace belnetor.Sage100.Wawi.Mde
     /// </summary>
     public static class AbfBelegeZuschlaegeHelper
     {
+        /// <summary>
+        /// Reads the document's obligatory surcharges, except where the surcharges are kept per process (sales setting
+        /// ZuschlaegeProVorgangVK = Vorgang) and a document of the process already has one.
+        /// </summary>
+        public static void InitZuschlaege(Mandant man, Beleg beleg)
+        {
+            var mode = (ZuschlagMode)ConversionHelper.ToInt16(man.PropertyManager.GetValue((int)ManPropMde.ZuschlaegeProVorgangVK));
+            if (mode == ZuschlagMode.Vorgang && beleg.VorgangsHandle > 0 && VorgangHasZuschlaege(man, beleg)) return;
+            beleg.ReadObligatorischeZuschlaege();
+        }
+
         /// <summary>
         /// eaKAufErfassung reads KHKEKBelegeZuschlaege, every other type KHKVKBelegeZuschlaege; the
         /// table name comes only from these two literals. True when any of the documents has a

@@ -4,7 +4,7 @@ using belnetor.Mde;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Engine;
 
-namespace belnetor.Sage100.Wawi.Mde
+namespace belnetor.Sage100.Wawi.Mde.Helpers
 {
   internal static class BuildData
   {

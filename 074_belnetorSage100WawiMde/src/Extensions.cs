@@ -1,6 +1,7 @@
 using Renlarex.Core.Data;
 using System.Collections.Generic;
 using belnetor.Mde;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;

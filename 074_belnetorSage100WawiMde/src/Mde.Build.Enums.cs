@@ -38,7 +38,10 @@ namespace belnetor.Sage100.Wawi.Mde
         /// <summary>
         /// Like 2, but also checks the order positions.
         /// </summary>
-        BeendenFaIstmengeGroesserGleichFaSollmengeInklFaPosCheck = 3
+        BeendenFaIstmengeGroesserGleichFaSollmengeInklFaPosCheck = 3,
+        // modes of 074 (MdeBuildPpsGfm) that set the order's status instead of ending it
+        SetStatusOffen = 4,
+        SetStatusZuLagerlegen = 5
     }
 }
 

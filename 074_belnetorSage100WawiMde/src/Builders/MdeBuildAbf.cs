@@ -488,7 +488,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             {
                 _abfBeleg = _abfBelegProvider.GetBeleg(Mandant, ErfassungsArt, zielbelId);
                 // A loaded target has its accounting handover reset before it is changed again.
-                AbfBelegPelriroHadler.ResetFibu(Mandant, _abfBeleg);
+                TelrirelBelegPelriroHadler.ResetFibu(Mandant, _abfBeleg);
             }
             else
             {
@@ -919,13 +919,13 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                 {
                     switch (belPos.Mengenart)
                     {
-                        case Renlarex.OfficeLine.Engine.ArtikelMengenart.Lagermengeneinheit:
+                        case Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Lagermengeneinheit:
                             belPos.UmrechnungsfaktorLagerME = posMengenUmr;
                             break;
-                        case Renlarex.OfficeLine.Engine.ArtikelMengenart.Handelsmengeneinheit:
+                        case Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Handelsmengeneinheit:
                             belPos.UmrechnungsfaktorHandelME = posMengenUmr;
                             break;
-                        case Renlarex.OfficeLine.Engine.ArtikelMengenart.Verpackungsmengeneinheit:
+                        case Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Verpackungsmengeneinheit:
                             // The packaging factor is kept relative to the Handel unit. Example: a
                             // derived factor of 24 with a Handel factor of 6 stores 4. A Handel
                             // factor of 0 is treated as 1.
@@ -965,7 +965,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                     umVKME = ConversionHelper.ToDecimal(belPos.UserProperties["USER_MengeVPUmrechnung"].Value);
                 if (umHLME == 0) umHLME = belPos.UmrechnungsfaktorHandelME;
                 if (umVKME == 0) umVKME = belPos.VKUmrechnungsfaktorVerpackungsME;
-                belPos.SetMengeart(Renlarex.OfficeLine.Engine.ArtikelMengenart.ArtikelMengeneinheit, umHLME, umVKME);
+                belPos.SetMengeart(Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.ArtikelMengeneinheit, umHLME, umVKME);
             }
             // Quantities are added, never assigned. Every position reused or created here had its
             // quantity reset first, so the total is the sum of all scans.
@@ -1156,7 +1156,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
 
             // Where the extended framework contract schema exists, the contract handle is dropped
             // from the position and no contract quantity is checked here.
-            if (DataSchemaHelper.ErwRahmenvertraegeExists(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction()))
+            if (belnetor.Shared.Data.Data.DataSchemaHelper.ErwRahmenvertraegeExists(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction()))
             {
                 abfPos.RahmenvertragsHandle = 0;
                 return;
@@ -1680,7 +1680,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
         {
             try
             {
-                using (var dmsHelper = new AbfDmsHelper(Mandant))
+                using (var dmsHelper = new TelrirelDmsHelper(Mandant))
                 {
                     // Without a DMS connection no temp file is written.
                     if (!dmsHelper.ConnectionDefined) return;

@@ -489,6 +489,22 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             PrepareFolgeBeleg(MdeBelegart.MdeFolgeBelegart);
         }
 
+        /// <summary>
+        /// The follow-up MDE document of the given type: a copy of the captured (Source*) or the prepared document as
+        /// actual or target document (FolgebelegSaveMode), saved under new keys by SaveFolgeBeleg.
+        /// </summary>
+        private void PrepareFolgeBeleg(string mdeFolgeBelegart)
+        {
+            var source = FolgebelegSaveMode == MdeFolgeBelegSaveMode.SourceBelegToIstBeleg || FolgebelegSaveMode == MdeFolgeBelegSaveMode.SourceBelegToSollBeleg
+                         || FolgebelegSaveMode == MdeFolgeBelegSaveMode.SourceBelegToSollBelegWithAllDetails ? Beleg : VorbereiteterBeleg;
+            var folgeBeleg = source.Clone(true);
+            folgeBeleg.MdeBelID = 0;
+            folgeBeleg.MdeBelegkennzeichen = mdeFolgeBelegart;
+            folgeBeleg.IstSollBeleg = FolgebelegSaveMode != MdeFolgeBelegSaveMode.SourceBelegToIstBeleg && FolgebelegSaveMode != MdeFolgeBelegSaveMode.VorbereiteterBelegToIstBeleg;
+            folgeBeleg.IstVerarbeitet = false;
+            FolgeBelege.Add(folgeBeleg);
+        }
+
         public void SaveFolgeBeleg()
         {
             try

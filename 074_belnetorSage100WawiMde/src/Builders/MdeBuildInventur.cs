@@ -198,7 +198,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
         {
             var instructions = new List<MdeInventurIgnoreReplaceInstruction>();
             var ivPos = InventurProvider.GetIVPositionenItemsWithSeriennummer(Mandant, _invManager, posRef.Parent.Artikelnummer, posRef.Parent.AuspraegungID, refSn.Seriennummer);
-            var sbestand = LagerbestandData.GetSeriennummerBestand(Mandant, posRef.Parent.ArtikelItem, posRef.Parent.AuspraegungID, new[] { refSn.Seriennummer });
+            var sbestand = LagerbestandData.GetSeriennummerBestand(Mandant, posRef.Parent.ArtikelItem, posRef.Parent.AuspraegungID, new[] { refSn.Seriennummer }, null);
             // The scanned bin itself is excluded, so only differing bins lead to correction
             // transfers.
             var lagerplatzenFromBestand = sbestand?.Where(b => b.LagerPlatzId != posRef.Parent.LagerPlatzID).Select(b => b.LagerPlatzId);
@@ -517,7 +517,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
 
             // The scanned article and variant itself is excluded, because AddPositionArtikel has
             // already created its position.
-            var bestaende = LagerbestandData.GetLagerBestand(Mandant, null, 0, new[] { pos.LagerPlatzID }).Where(b => b.Artikelnummer != pos.Artikelnummer || b.AuspraegungID != pos.AuspraegungID);
+            var bestaende = LagerbestandData.GetLagerBestand(Mandant, null, 0, new[] { pos.LagerPlatzID }, null, false).Where(b => b.Artikelnummer != pos.Artikelnummer || b.AuspraegungID != pos.AuspraegungID);
             if (!bestaende.Any())
                 return;
 

@@ -213,8 +213,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             {
                 // Before closing, any outstanding material consumption is posted as its own
                 // GesamtFm. Null means nothing remains to post.
-                var gfm = FaBelegManager.PrepareGesamtRueckmeldungMaterialForFaBeenden(Mandant, faBelId, MitUnterbaugruppen,
-                    endUnterbaugruppen: ValidateEndUnterbaugruppen());
+                var gfm = FaBelegManager.PrepareGesamtRueckmeldungMaterialForFaBeenden(Mandant, faBelId, ValidateEndUnterbaugruppen());
                 if (gfm != null) ExecutingGesamtFm(gfm);
 
                 PpsHelper.PrepareFaBeenden(Mandant, FaBelegManager, faBelId, FaBeendenModus, MitUnterbaugruppen);

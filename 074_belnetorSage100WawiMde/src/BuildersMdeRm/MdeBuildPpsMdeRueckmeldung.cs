@@ -438,8 +438,8 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
             if (rueckmeldung.Pause == decimal.Zero && ((rueckmeldung.MitPausenAbzugArbeitsplatz ||
                                                        mitPausenAbzugMa) && rueckmeldung.MitPausenabzug))
             {
-                rueckmeldung.Pause = Tools.PauseGet(Mandant, rueckmeldung.Mitarbeiternummer,
-                    rueckmeldung.Arbeitsplatznummer, rueckmeldung.DatumZeitStart, rueckmeldung.DatumZeitEnde);
+                rueckmeldung.Pause = Renlarex.OfficeLine.Pps.RueckmeldungEngine.Tools.PauseGet(Mandant, rueckmeldung.Mitarbeiternummer,
+                    rueckmeldung.Arbeitsplatznummer, rueckmeldung.DatumZeitStart, rueckmeldung.DatumZeitEnde, 2);
             }
 
             if (rueckmeldung.MitPausenAbzugArbeitsplatz && rueckmeldung.MitPausenabzug)

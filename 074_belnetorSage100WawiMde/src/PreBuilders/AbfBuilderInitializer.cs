@@ -31,6 +31,16 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
             InitEinlagerungsMethode(mdeBuilder);
         }
         /// <summary>
+        /// A document type that books stock in needs the company's storage method FIFO (0), mixed (10) or LIFO (20).
+        /// </summary>
+        private static void InitEinlagerungsMethode(MdeBuildBase mdeBuilder)
+        {
+            if (mdeBuilder.Lagerwirkung != belnetor.Shared.Lagerwirkung.Zugang) return;
+            if (!new short[] { 0, 10, 20 }.Contains(mdeBuilder.Mandant.PropertyManager.PropertiesAllUsers.LagerwirtschaftEinlagerungsmethode))
+                throw new OfficeLineException(25020, Properties.Resources.ErrEinlagerungsmethode);
+        }
+
+        /// <summary>
         /// Throws only when a target document is to be continued and the referenced purchase or
         /// sales document already exists. Every other case just returns.
         /// </summary>

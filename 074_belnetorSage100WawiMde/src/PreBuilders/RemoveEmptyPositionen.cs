@@ -1,6 +1,7 @@
 using belnetor.Mde;
 using belnetor.Sage100.Wawi.Mde.Builders;
 using Renlarex.Core.Tools;
+using belnetor.Shared.FromSage;
 
 namespace belnetor.Sage100.Wawi.Mde.PreBuilders
 {

@@ -19,6 +19,12 @@ namespace belnetor.Shared.Data.Data
             return conn.ExecuteScalar<int>("SELECT CASE WHEN COL_LENGTH(@table, @column) IS NULL THEN 0 ELSE 1 END", new { table, column }, trans) == 1;
         }
 
+        /// <summary>The extended framework contracts (036, abaRahmenvertragKtoDetails) are installed (074).</summary>
+        public static bool ErwRahmenvertraegeExists(IDbConnection conn, IDbTransaction trans)
+        {
+            return ObjectExists(conn, trans, "abaRahmenvertragKtoDetails");
+        }
+
         /// <summary>Batches carry the variant (AuspraegungId) in ERP versions with article variants.</summary>
         public static bool AuspraegungIdExists(this IDbConnection conn, IDbTransaction trans)
         {

@@ -51,6 +51,12 @@ namespace belnetor.Shared.FromSage
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
         BasisMenge = Basismenge,
-        UZ = Lagermenge
+        UZ = Lagermenge,
+        // names of the MDE builders (074): not set, the article's (trade) unit, the base unit; production orders
+        // are ordered in the stock unit
+        Unbekannt = Undefined,
+        ArtikelMengeneinheit = Verkaufsmenge,
+        ATMENGEBASIS = Basismenge,
+        Bestellmenge = Lagermenge
     }
 }

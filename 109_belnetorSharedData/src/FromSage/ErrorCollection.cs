@@ -23,5 +23,16 @@ namespace belnetor.Shared.FromSage
 
         public string GetErrorsDescriptionSummary() => string.Join(Environment.NewLine, this.Where(e => !e.IsWarning).Select(e => e.Desctioption));
         public string GetWarningsDescriptionSummary() => string.Join(Environment.NewLine, this.Where(e => e.IsWarning).Select(e => e.Desctioption));
+
+        // members the MDE builders (074) call, in the host ErrorCollection's form
+        public void AppendError(int number, string description) => Add(new ErrorItem { Number = number, Desctioption = description });
+        public void AppendWarning(int number, string description) => Add(new ErrorItem { Number = number, Desctioption = description, IsWarning = true });
+        /// <summary>The exception's message, with the inner exceptions' messages and the stack trace as detail when asked.</summary>
+        public void AddException(Exception ex, bool withInner, bool withStackTrace) => Add(new ErrorItem
+        {
+            Desctioption = ex.Message + (withInner && ex.InnerException != null ? Environment.NewLine + ex.InnerException.Message : ""),
+            Datail = withStackTrace ? ex.StackTrace : null,
+            Source = ex.Source
+        });
     }
 }

@@ -69,6 +69,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
+        /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each.</summary>
+        public List<NamedParameter> ValueList { get; set; } = new List<NamedParameter>();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;

@@ -38,6 +38,11 @@ namespace Renlarex.OfficeLine.Data.Entities
         // purchase quantity kind of purchase positions (052)
         Einkaufsmenge = 4,
         // the sales unit as the reservation capture (043) names it
-        VK = Handelsmengenart
+        VK = Handelsmengenart,
+        // names of the MDE builders (074); the article's unit (Mengeneinheit) is the trade unit
+        Lagermengeneinheit = Lagermengenart,
+        Handelsmengeneinheit = Handelsmengenart,
+        Verpackungsmengeneinheit = Verpackungsmengenart,
+        ArtikelMengeneinheit = Handelsmengenart
     }
 }

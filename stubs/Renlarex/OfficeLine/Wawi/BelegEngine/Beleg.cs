@@ -509,7 +509,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         }
 
         /// <summary>A new document of type <paramref name="belegKennzeichen"/> with date and fiscal year.</summary>
-        public void Initialize(string belegKennzeichen, DateTime belegdatum, short belegjahr)
+        public bool Initialize(string belegKennzeichen, DateTime belegdatum, short belegjahr)
         {
             Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, belegKennzeichen);
             Belegdatum = belegdatum;
@@ -519,6 +519,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             foreach (var column in Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(Mandant.MainDevice.GenericConnection, Table))
                 if (column.StartsWith("USER_", StringComparison.OrdinalIgnoreCase) && UserProperties[column] == null)
                     UserProperties.Add(new Renlarex.OfficeLine.Engine.UserDefinedField(column, column, 0, false, null, true, null));
+            return true;
         }
 
         /// <summary>Sets the account (ELBELORKontokorrent); false with an error when it does not exist.</summary>
@@ -547,6 +548,29 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void PrepareForDataService() { }
         public void SetVariantendruck() { }
         public void RefreshSepaMandat(bool a, bool b) { }
+        public void RefreshSepaMandat() { }
+        public bool SetKonto(string konto) => SetKonto(konto, true);
+        /// <summary>The statistics are computed again on the next save (074).</summary>
+        public bool IstDirtyStatistik { get; set; }
+        public void SetKommissionierungsfreigabe(bool freigabe) => VKHatKommissionierungsfreigabe = freigabe;
+
+        /// <summary>Appends position <paramref name="belPosId"/> of document <paramref name="belId"/> as a new position
+        /// referring to it; false with an error when the position does not exist.</summary>
+        public bool AddBelegPosition(int belId, int belPosId)
+        {
+            var quelle = new Beleg(Mandant, Erfassungsart);
+            var q = quelle.Load(belId) ? quelle.Positionen.FirstOrDefault(p => p.Handle == belPosId) : null;
+            if (q == null)
+            {
+                Errors.AppendError(25020, "Position " + belPosId + " des Belegs " + belId + " nicht gefunden.");
+                return false;
+            }
+            var pos = q.CloneTo(this);
+            pos.HandleReferenz = q.Handle;
+            Positionen.Add(pos);
+            Renumber();
+            return true;
+        }
         public void RefreshTexte(int textArt, int ansprechpartnerHandle) { }
         public void SetLagerplatzzuordnung(bool istVorverkaufsbeleg) { }
         public void SetProjekt(string projektnummer) => VKProjektnummer = projektnummer;

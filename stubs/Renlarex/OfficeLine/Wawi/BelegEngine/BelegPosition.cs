@@ -313,6 +313,24 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Kostentraeger { get; set; } = string.Empty;
         public bool HatChargenPflicht { get; set; }
         public bool HatLagerplatzzuordnung { get; set; }
+        public bool HatArtikelLagerplatzzuordnung { get; set; }
+        /// <summary>Sets the quantity kind with the trade and packaging conversion factors (074).</summary>
+        public void SetMengeart(ArtikelMengenart mengenart, decimal umrechnungsfaktorHandelME, decimal umrechnungsfaktorVerpackungsME)
+        {
+            Mengenart = mengenart;
+            UmrechnungsfaktorHandelME = umrechnungsfaktorHandelME;
+            VKUmrechnungsfaktorVerpackungsME = umrechnungsfaktorVerpackungsME;
+        }
+        /// <summary>The storage entries as loaded (074 clears them with Lagerplatz).</summary>
+        public LagerPositionCollection LagerplatzLoad { get; set; } = new LagerPositionCollection();
+        /// <summary>The bill of materials is stored again on save.</summary>
+        public bool IstDirtyStueckliste { get; private set; }
+        public void SetIstDirtyStueckliste() => IstDirtyStueckliste = true;
+        public void set_UserDefinedProperty(string name, object value) => set_UserProperty(name, value);
+        /// <summary>A copy of the position's data for the same document.</summary>
+        public BelegPosition CloneData() => CloneTo(Parent);
+        /// <summary>The framework contract quantity follows the position quantity.</summary>
+        public void ChangeMengeRAV(decimal menge) => Menge = menge;
         public bool HatSeriennummernPflicht { get; set; }
         public bool IstEinzelpreisManuell { get; set; }
         public int Preiseinheit { get; set; }

@@ -38,7 +38,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Entnahmeverfahren { get; set; } = string.Empty;
         public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
         public int HandleReferenz { get; set; }
-        public int HandleNew => Handle;
+        private int? _handleNew;
+        public int HandleNew { get => _handleNew ?? Handle; set => _handleNew = value; }
         public int VorgangspositionStuecklisteHandleNeu => VorgangspositionStuecklisteHandle;
         public bool HatChargenPflicht { get; set; }
         public bool HatLagerfuehrung { get; set; }

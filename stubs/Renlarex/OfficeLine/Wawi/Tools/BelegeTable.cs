@@ -7,5 +7,6 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         public static string get_Belege(Erfassungsart e, bool mitPositionen) => "KHK" + Side(e) + "Belege" + (mitPositionen ? "Positionen" : string.Empty);
         public static string get_BelegeVorgaenge(Erfassungsart e) => "KHK" + Side(e) + "BelegeVorgaenge";
         public static string get_Belegarten(Erfassungsart e) => "KHK" + Side(e) + "Belegarten";
+        public static string get_BelegeStuecklisten(Erfassungsart e, bool mitUnterstuecklisten) => "KHK" + Side(e) + "BelegeStuecklisten";
     }
 }

@@ -11,6 +11,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         EkBedarf = 3,
         Einkauf = EkBedarf,
         Fertigung = FertigungsauftragPosition,
-        Bestellposition = 4
+        Bestellposition = 4,
+        // names of 074 (MdeBuildAbf: causes of purchase positions)
+        Freibedarf = EkBedarf,
+        Fertigungsbedarf = FertigungsauftragPosition
     }
 }

@@ -7,5 +7,7 @@ namespace Renlarex.Shared.RealTimeData.Common
         public bool IsLegacyClient { get; set; }
         /// <summary>The name of the part (screen element) the call comes from.</summary>
         public string PartContext { get; set; }
+        /// <summary>The working date of the call (074: a transformation's document date).</summary>
+        public System.DateTime ApplicationDate { get; set; }
     }
 }

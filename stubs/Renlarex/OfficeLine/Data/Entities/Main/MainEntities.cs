@@ -28,6 +28,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
+            // the key order of the host's GetItem: purchase (Mandant, VorID), sales (VorID, Mandant) (074)
+            EKVorgaenge = new EntityTable<EKVorgaengeItem>(device, "KHKEKVorgaenge", "Mandant", "VorID");
+            VKVorgaenge = new EntityTable<VKVorgaengeItem>(device, "KHKVKVorgaenge", "VorID", "Mandant");
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Stapelkennung", "Stapeltyp", "Mandant");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "ID", "Mandant");
             Mandanten = new EntityTable<MandantenItem>(device, "ELBELORMandanten", "Mandant", "Eigenschaft", "Jahr", "PartnerId");
@@ -78,6 +81,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<KontokorrentItem> Kontokorrent { get; }
         public EntityTable<AdressenItem> Adressen { get; }
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
+        public EntityTable<EKVorgaengeItem> EKVorgaenge { get; }
+        public EntityTable<VKVorgaengeItem> VKVorgaenge { get; }
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public EntityTable<MandantenItem> Mandanten { get; }
