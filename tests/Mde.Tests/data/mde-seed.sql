@@ -131,3 +131,13 @@ INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Artikelgruppe,
 GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Artikelgruppe, Basismengeneinheit, DezimalstellenBasis, Lagerfuehrung) VALUES (1, 'A-200', 'Motor 230V', 'MOTOR', 'Stk', 0, -1)
 GO
+-- the ERP purchase document types the MDE types post into (074): goods receipt ELS books stock in, order EB
+DELETE FROM ELBELOREKBelegarten WHERE Kennzeichen IN ('ELS', 'EB')
+GO
+INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, Projekt, GG, GGBestellt, GGBestelltWirkung, GGGeliefert, GGGeliefertWirkung, Lagerbuchung, LagerbuchungWirkung, FibuUebergabe)
+VALUES ('EB', 'Bestellung', 0, 1, -1, 1, 0, 0, 0, 0, 0),
+       ('ELS', 'Wareneingang', 0, 1, 0, 0, -1, 1, -1, 1, 0)
+GO
+-- the MDE document types carry an (empty) command line, as the configuration writes it
+UPDATE abaMdeBelegarten SET Command = '' WHERE Kennzeichen IN ('WE', 'WES')
+GO
