@@ -3,6 +3,7 @@ using belnetor.Mde;
 using belnetor.Sage100.Wawi.Mde.Builders;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
+using Renlarex.OfficeLine.Shared.Customizing;
 using Xunit;
 
 namespace Mde.Tests
@@ -51,6 +52,29 @@ namespace Mde.Tests
                 Assert.Equal(0, builder.Errors.NumberOfErrors);
                 Assert.NotEqual(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = " + Wareneingang)));
                 Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM KHKEKBelege")));
+            }
+        }
+
+        // MDE-13: the take-over of count list 3 is vetoed (GARRITIX 140, BeforeInventurUebernahme) while an MDE count
+        // document addressed to it is unprocessed; once it is processed the take-over goes ahead.
+        [Fact]
+        public void GarritixBeforeInventurUebernahme_VetoWhileMdeCountOpen()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                MdeDatabase.Scalar(man, "INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstInventur, Aktiv, Anzeigeindex, Command) VALUES ('INV', 'Inventur', -1, -1, 3, '')");
+                MdeDatabase.Scalar(man, "INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr) " +
+                                        "VALUES ('MDE01', 1, 8, 2612180002, 'INV', '3', '2026-12-18', 'mde1', 0, 0, 0, 0, 0, 2026)");
+                var handler = new belnetor.Sage100.Wawi.Mde.GARRITIX.GarritixHandler();
+                var inventur = new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, new DateTime(2026, 12, 31), 2026);
+                var ctx = new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, (GarritixDefinitionManager.GarritixListId)140, 3, inventur);
+                Assert.False(handler.Entry(ctx));
+                Assert.True(ctx.Cancel);
+                Assert.Contains("unverarbeitete MDE-Belege", inventur.Errors.GetDescriptionSummary());
+
+                MdeDatabase.Scalar(man, "UPDATE abaMdeBelege SET IstVerarbeitet = -1 WHERE MdeBelID = 2612180002");
+                var ctx2 = new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, (GarritixDefinitionManager.GarritixListId)140, 3, inventur);
+                Assert.True(handler.Entry(ctx2));
             }
         }
     }
