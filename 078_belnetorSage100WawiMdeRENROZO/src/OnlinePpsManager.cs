@@ -4,8 +4,8 @@ using belnetor.Sage100.Integration.Logging;
 using System.Collections.Generic;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
-using Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung;
-using Renlarex.OfficeLine.Pps.RueckmeldungEngine.GesamtRueckmeldung;
+using static Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung;
+using static Renlarex.OfficeLine.Pps.RueckmeldungEngine.GesamtRueckmeldung;
 using Renlarex.OfficeLine.Shared;
 
 namespace belnetor.Sage100.Wawi.Mde.RENROZO

@@ -8,8 +8,6 @@ using belnetor.Sage100.Wawi.Mde.RENROZO.Helpers;
 using belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern;
-using belnetor.Sage100.Wawi.Shared;
 using belnetor.Shared;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;

@@ -10,7 +10,7 @@ using belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Pps;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern;
+using belnetor.RENROZO.Seriennummern;
 using belnetor.Shared.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;

@@ -12,6 +12,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using System.Linq;
 using belnetor.Shared.Data;
+using FreigabeStatusCommand = belnetor.RENROZO.FreigabeStatusCommand;
 
 namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
 {

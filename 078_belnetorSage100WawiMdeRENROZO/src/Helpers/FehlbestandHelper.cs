@@ -10,7 +10,6 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using belnetor.RENROZO.Seriennummern;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Shared;
 using belnetor.Shared.Data;

@@ -4,6 +4,7 @@ using belnetor.Mde;
 using belnetor.RENROZO.Paletten;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Pps;
+using belnetor.Sage100.Wawi.Mde.Builders;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
 using Renlarex.OfficeLine.Engine;

@@ -4,7 +4,6 @@ using System.Data;
 using System.Linq;
 using belnetor.Mde;
 using belnetor.RENROZO.Paletten;
-using belnetor.RENROZO.Paletten.Helpers;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Pps;
@@ -14,7 +13,7 @@ using belnetor.Sage100.Wawi.Mde.RENROZO.Helpers;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Properties;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern;
+using belnetor.RENROZO.Seriennummern;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using Renlarex.Core.Tools;
@@ -25,6 +24,7 @@ using Renlarex.OfficeLine.Wawi.BelegBasic;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Sprachversion;
+using Lagerwirkung = belnetor.Shared.Lagerwirkung;
 
 namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 {

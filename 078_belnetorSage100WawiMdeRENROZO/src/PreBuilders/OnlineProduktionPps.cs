@@ -12,7 +12,6 @@ using belnetor.Sage100.Wawi.Mde.Helpers;
 using belnetor.Sage100.Wawi.Mde.PreBuilders;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Properties;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Helper;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern.Helper;
 using belnetor.Shared.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data.Entities.Main;
@@ -44,7 +43,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
 		private Mandant _man;
 		private MdeBuildBase _mdeBuilder;
-		private RVB.Builders.IMdeBuildEnginePaletten _mdeBuilderPal;
+		private RENROZO.Builders.IMdeBuildEnginePaletten _mdeBuilderPal;
 
 		private ChargennummerRegeln _chargennummerRegel = ChargennummerRegeln.Manual;
 		private SeriennummerRegeln _seriennummerRegel = SeriennummerRegeln.Manual;
@@ -61,7 +60,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 		public void Process(MdeBuildBase mdeBuilder)
 		{
 			// The builder must also provide pallet handling; without it this step cannot run.
-			if (!(mdeBuilder is RVB.Builders.IMdeBuildEnginePaletten mdeBuilderPal))
+			if (!(mdeBuilder is RENROZO.Builders.IMdeBuildEnginePaletten mdeBuilderPal))
 				throw new ArgumentException(string.Format(Resources.ErrorArgumentInterfaceNotImlemented, "IMdeBuildEnginePaletten"));
 
 			// No pallet manager or no online production mode means this step does nothing.
@@ -152,7 +151,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 		/// <param name="mdePos"></param>
 		/// <param name="mdePalZiel"></param>
 		/// <param name="level"></param>
-		private void PrepareOnlineProduktion(Mandant man, RVB.Builders.IMdeBuildEnginePaletten mdeBuilder, MdeBelegPosition mdePos, MdeBelegPositionReferenzPal mdePalZiel, int level)
+		private void PrepareOnlineProduktion(Mandant man, RENROZO.Builders.IMdeBuildEnginePaletten mdeBuilder, MdeBelegPosition mdePos, MdeBelegPositionReferenzPal mdePalZiel, int level)
 		{
 			var mdeBuilderBase = mdeBuilder as MdeBuildBase;
 

@@ -12,7 +12,7 @@ using belnetor.Sage100.Wawi.Mde.RENROZO.Helpers;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Properties;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
-using belnetor.Sage100.Wawi.RENROZO.Seriennummern;
+using belnetor.RENROZO.Seriennummern;
 using belnetor.Shared;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;

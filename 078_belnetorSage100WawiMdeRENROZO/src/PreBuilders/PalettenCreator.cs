@@ -7,7 +7,6 @@ using belnetor.Sage100.Wawi.Mde.Builders;
 using belnetor.Sage100.Wawi.Mde.PreBuilders;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Builders;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
-using belnetor.Sage100.Wawi.RENROZO.Paletten.Builders;
 using belnetor.Shared;
 using belnetor.Sage100.Wawi.Mde.RENROZO;
 using belnetor.Sage100.Wawi.Mde;

@@ -8,7 +8,6 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
   using belnetor.RENROZO.Seriennummern;
   using belnetor.Sage100.Integration.Data;
   using belnetor.Sage100.Wawi.Mde.Builders;
-  using belnetor.Sage100.Wawi.RENROZO.Seriennummern.Helper;
   using belnetor.Sage100.Wawi.Mde.PreBuilders;
   using belnetor.Shared.Data;
   using Renlarex.Core.Tools;
