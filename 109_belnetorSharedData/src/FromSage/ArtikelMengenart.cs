@@ -56,6 +56,12 @@ namespace belnetor.Shared.FromSage
         BasisEinheit = Basismenge,
         VerkaufsEinheit = Verkaufsmenge,
         VerpackungsEinheit = Verpackungsmenge,
-        Handelseinheit = Lagermenge
+        Handelseinheit = Lagermenge,
+        // names of the MDE builders (074): not set, the article's (trade) unit, the base unit; production orders
+        // are ordered in the stock unit
+        Unbekannt = Undefined,
+        ArtikelMengeneinheit = Verkaufsmenge,
+        ATMENGEBASIS = Basismenge,
+        Bestellmenge = Lagermenge
     }
 }
