@@ -3126,3 +3126,47 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 101 102 128 Verfuegbarkeit: production planning stacks and their lines, the demand causers of planning stack lines
+CREATE TABLE ELBELORPpsDispoStapel (
+    Mandant smallint NOT NULL,
+    Stapelkennung varchar(255) NOT NULL,
+    Dispowoche int NULL,
+    Dispotermin datetime NULL,
+    Terminierung smallint NULL,
+    MindestmengeCheck smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Stapelkennung)
+)
+GO
+CREATE TABLE ELBELORPpsDispoStapelPositionen (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Stapelkennung varchar(255) NULL,
+    Dispowoche int NULL,
+    Dispotermin datetime NULL,
+    Starttermin datetime NULL,
+    Startwoche int NULL,
+    Endtermin datetime NULL,
+    Endwoche int NULL,
+    Terminierung smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Matchcode varchar(255) NULL,
+    Variante varchar(255) NULL,
+    Bedarfsmenge decimal(19,6) NULL,
+    Fertigungsmenge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORDispoStapelPositionenVerursacher (
+    Mandant smallint NOT NULL,
+    Verursachertyp smallint NOT NULL,
+    DispoPosID int NOT NULL,
+    DispoPosTyp smallint NOT NULL,
+    VerursacherID int NOT NULL,
+    VerursacherSubID int NOT NULL,
+    ReferenzID int NULL,
+    MengeBasis decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, Verursachertyp, DispoPosID, DispoPosTyp, VerursacherID, VerursacherSubID)
+)
+GO

@@ -14,7 +14,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
     /// Row type for the open-orders query; the extra properties receive the Liefertermin,
     /// Artikelnummer and AuspraegungID columns by name.
     /// </summary>
-    public class AbfBelegPosition : Integration.Abf.AbfBelegPosition
+    public class AbfBelegPosition : Integration.Telrirel.TelrirelBelegPosition
     {
         public DateTime Liefertermin { get; set; }
 

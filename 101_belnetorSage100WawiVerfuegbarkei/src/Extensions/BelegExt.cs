@@ -16,7 +16,7 @@ using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic;
 using belnetor.Shared;
-using belnetor.Shared.FromSage;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Devices.Main;

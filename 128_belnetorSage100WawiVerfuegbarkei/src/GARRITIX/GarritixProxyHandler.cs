@@ -629,7 +629,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.RealTimeData.GARRITIX
                 // The user property value is converted to short and cast to the enum. If the
                 // property is missing on the document type, the indexer may throw, and that ends
                 // up in the catch below.
-                var prufungVerfugbarkeit = (Enums.PruefungVerfuegbarkeit)ConversionHelper.ToInt16(Integration.Abf.BelegartExt.UserProperties(beleg.Belegart, mandant)["USER_PruefeVerfuegbarkeitBelegTransform"].Value);
+                var prufungVerfugbarkeit = (Enums.PruefungVerfuegbarkeit)ConversionHelper.ToInt16(Integration.Telrirel.BelegartExt.UserProperties(beleg.Belegart, mandant)["USER_PruefeVerfuegbarkeitBelegTransform"].Value);
                 if (prufungVerfugbarkeit == Enums.PruefungVerfuegbarkeit.Keine)
                     return;
 

@@ -17,7 +17,6 @@ using belnetor.Sage100.Integration.Telrirel.Dispostapel;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Sage100.Integration.Telrirel;
-using belnetor.Shared.FromSage;
 
 namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
 {

@@ -19,6 +19,9 @@ namespace Renlarex.OfficeLine.Data.Entities
 
         public UserDefinedFieldValueCollection UserDefinedFields { get; } = new UserDefinedFieldValueCollection();
 
+        /// <summary>The change state the caller gives the item (101).</summary>
+        public EntityDataState State { get; set; }
+
         /// <summary>The values of every column of the row the item was read from, by column name.</summary>
         public IDictionary<string, object> Container { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 

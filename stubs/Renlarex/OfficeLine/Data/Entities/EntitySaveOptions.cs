@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         None = 0,
         ForceDatabaseSave = 4,
         // 086 saves a production order whose empty user fields are left as they are
-        IgnoreNullableUserDefinedFieldsNovalid = 8
+        IgnoreNullableUserDefinedFieldsNovalid = 8,
+        // name of the availability (101)
+        SaveAnyway = ForceDatabaseSave
     }
 }

@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the reservation capture (043): a new document, a loaded one whose changes are not saved yet
         NeuNichtGespeichert = Neu, GeaendertNichtGespeichert = Gespeichert,
         // the RENROZO batches (086) list posted documents
-        Gebucht = Gespeichert
+        Gebucht = Gespeichert,
+        // name of the availability (101): a document being loaded (compared with the others, so a value of its own)
+        Loading = 3
     }
 }

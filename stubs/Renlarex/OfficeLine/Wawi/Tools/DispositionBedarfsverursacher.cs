@@ -11,6 +11,13 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         EkBedarf = 3,
         Einkauf = EkBedarf,
         Fertigung = FertigungsauftragPosition,
-        Bestellposition = 4
+        Bestellposition = 4,
+        // names of the availability (101): a sales line (Beleg, Position, Fertigungsauftrag: the line a production order
+        // covers), the material line of a production order, no document (stock reorder)
+        Beleg = Kundenauftragposition,
+        Position = Kundenauftragposition,
+        Fertigungsauftrag = Kundenauftragposition,
+        FaBelegeMaterial = FertigungsauftragPosition,
+        Artikel = None
     }
 }

@@ -52,6 +52,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Vorlauf = 27,
         Fremdartikelstueckliste = 28,
         // name of the pallet code (095): the header line of a bill of materials
-        Stuecklistenheader = Stkl
+        Stuecklistenheader = Stkl,
+        // name of the availability (101)
+        ArtikelOhneBestand = Artikel
     }
 }

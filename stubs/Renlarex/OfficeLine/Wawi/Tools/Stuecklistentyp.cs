@@ -29,6 +29,12 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         LosgroesseErfassen = Stueckliste,
         Variabel = Stueckliste,
         // name of the pallet code (095): a bill whose components are delivered as lines of their own
-        StuecklistenreferenzBestandteile = StRzGeliefert
+        StuecklistenreferenzBestandteile = StRzGeliefert,
+        // names of the availability (101): the trade bill, the production bill, the resolving component list, the bill
+        // whose components are ordered
+        HandleStueckliste = Handelstückliste,
+        Artikelstueckliste = Stueckliste,
+        Kompontenliste = Makrostückliste,
+        Bestellstueckliste = OptionalZwangsweise
     }
 }

@@ -55,6 +55,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             AdressenBelegartenEMailZuordnung = new EntityTable<AdressenBelegartenEMailZuordnungItem>(device, "ELBELORAdressenBelegartenEMailZuordnung", "Mandant", "ID");
             Gruppen = new GruppenTable(device);
             EmailTexte = new EntityTable<EmailTexteItem>(device, "ELBELOREmailTexte", "Benutzer", "Sprache", "Belegart", "Mandant");
+            // 101
+            PpsDispostapel = new EntityTable<PpsDispostapelItem>(device, "ELBELORPpsDispoStapel", "Stapelkennung", "Mandant");
+            PpsDispostapelPositionen = new EntityTable<PpsDispostapelPositionenItem>(device, "ELBELORPpsDispoStapelPositionen", "ID", "Mandant");
+            DispostapelPositionenVerursacher = new PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet>(device, "ELBELORDispoStapelPositionenVerursacher", "Verursachertyp", "DispoPosID", "DispoPosTyp", "VerursacherID", "VerursacherSubID", "Mandant");
+            EKBelegePositionenBedarfVerursacher = new PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet>(device, "ELBELOREKBelegePositionenBedarfVerursacher", "Mandant", "BelPosID", "VerursacherID", "Verursachertyp");
+            PpsFaBelegeBedarfVerursacher = new PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet>(device, "ELBELORPpsFaBelegeBedarfVerursacher", "Mandant", "BelID");
+            VKVorgaengePositionen = new EntityTable<VKVorgaengePositionenItem>(device, "ELBELORVKVorgaengePositionen", "VorPosID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
@@ -103,6 +110,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<AdressenBelegartenEMailZuordnungItem> AdressenBelegartenEMailZuordnung { get; }
         public EntityTable<EmailTexteItem> EmailTexte { get; }
         public GruppenTable Gruppen { get; }
+        public EntityTable<PpsDispostapelItem> PpsDispostapel { get; }
+        public EntityTable<PpsDispostapelPositionenItem> PpsDispostapelPositionen { get; }
+        public PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet> DispostapelPositionenVerursacher { get; }
+        public PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet> EKBelegePositionenBedarfVerursacher { get; }
+        public PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet> PpsFaBelegeBedarfVerursacher { get; }
+        public EntityTable<VKVorgaengePositionenItem> VKVorgaengePositionen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
     }
 }
