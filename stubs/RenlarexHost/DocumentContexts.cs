@@ -81,7 +81,12 @@ namespace RenlarexHost
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
                 case L.VkBelegPositionSetArtikel:
                 case L.EkBelegPositionSetArtikel:
+                // a position deleted (042, 018)
+                case L.PositionDeleteAfter:
                     return new GarritixContextBelegPosition(man, id, pos);
+                // the document proxy loaded (042)
+                case L.BelegAfterLoad:
+                    return new GarritixContextBelegProxyAfterLoad(man, id, beleg);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);

@@ -3170,3 +3170,12 @@ CREATE TABLE ELBELORDispoStapelPositionenVerursacher (
     PRIMARY KEY (Mandant, Verursachertyp, DispoPosID, DispoPosTyp, VerursacherID, VerursacherSubID)
 )
 GO
+-- 037 042 (reservation info of a sales position): the bill-of-materials kind of a sales document position
+ALTER TABLE ELBELORVKBelegePositionen ADD Stuecklistentyp smallint NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD BelPosID int NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD AuspraegungID int NULL
+GO

@@ -22,6 +22,31 @@ namespace Reservierungen.Tests
             return file;
         });
 
+        // 042's document events run on the order confirmation BelID 1 of the Telrirel seed with two reservations of its position
+        private static readonly Lazy<string> GxTemplate = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "resgx-template-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
+            HostSession.Seed(file, new[] { "telrirel-seed.sql", "res-gx-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
+            return file;
+        });
+
+        private static string NewGxDatabase()
+        {
+            var file = Path.Combine(Path.GetTempPath(), "resgx-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(GxTemplate.Value, file);
+            return file;
+        }
+
+        private static int RunGarritix(string db, StringWriter output, params string[] args)
+        {
+            var plugin = typeof(belnetor.Sage100.Reservierungen.GARRITIX.GarritixHandler).Assembly.Location;
+            var stdout = Console.Out;
+            Console.SetOut(output);
+            try { return Program.Main(new[] { "--db", db, "--plugin", plugin, "garritix" }.Concat(args).ToArray()); }
+            finally { Console.SetOut(stdout); }
+        }
+
         private static string NewDatabase()
         {
             var file = Path.Combine(Path.GetTempPath(), "res-" + Guid.NewGuid().ToString("N") + ".db");
@@ -88,6 +113,31 @@ namespace Reservierungen.Tests
             Assert.Equal(0, Run(db, "macro", "MacroReservierungLoeschen", "_ReservierungsID=2"));
             using (var man = HostSession.Open(db))
                 Assert.Equal(new[] { 1, 3 }, man.MainDevice.RealConnection.Query<int>("SELECT ReservierungsID FROM abaReservierungen ORDER BY 1").ToArray());
+        }
+
+        // RES-03: the sales document loaded (host id 57) hands each position its reservations; after the save (63, 64) they
+        // are written back with status user and, with the change log on, one log row each.
+        [Fact]
+        public void VkBelegLoadSave_WritesReservationsAndLog()
+        {
+            var db = NewGxDatabase();
+            Assert.Equal(0, RunGarritix(db, new StringWriter(), "57+63+64", "BelID=1"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(new[] { "sa", "sa" }, man.MainDevice.RealConnection.Query<string>("SELECT StatusBenutzer FROM abaReservierungen ORDER BY ReservierungsID").ToArray());
+                Assert.Equal(new[] { "CH-1", "CH-2" }, man.MainDevice.RealConnection.Query<string>("SELECT Charge FROM abaReservierungenProtokoll WHERE BelPosID = 101 ORDER BY ID").ToArray());
+            }
+        }
+
+        // RES-04: the document proxy loaded (host id 167) gives every position its reservations and their info list.
+        [Fact]
+        public void ProxyVerkaufsBelegLoad_FillsInfoList()
+        {
+            var output = new StringWriter();
+            Assert.Equal(0, RunGarritix(NewGxDatabase(), output, "167", "BelID=1"));
+            var positions = output.ToString().Split('\n').Where(l => l.TrimStart().StartsWith("pos ")).ToArray();
+            Assert.Equal(2, positions.Length);
+            Assert.All(positions, l => Assert.Contains("[belnetorReservierungenInfoList=", l));
         }
     }
 }
