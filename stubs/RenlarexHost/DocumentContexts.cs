@@ -18,9 +18,17 @@ namespace RenlarexHost
 {
     internal static class DocumentContexts
     {
-        /// <summary>The context for a document list id, or null when the id is none or no BelID is given.</summary>
+        /// <summary>The context for a document list id, or null when the id is none or no BelID (FaBelID) is given.</summary>
         public static GarritixContextEngine Create(Mandant man, L id, Dictionary<string, string> args, ref Beleg beleg)
         {
+            // a production order's events (042): FaBelID=<n>, with FaSave=1 the context of saving it
+            if (args.TryGetValue("FaBelID", out var faBelId))
+            {
+                var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
+                if (!fa.Load(int.Parse(faBelId, CultureInfo.InvariantCulture))) throw new ArgumentException("production order " + faBelId + " not found");
+                return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
+                                                  : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)

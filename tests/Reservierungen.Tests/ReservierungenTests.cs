@@ -139,5 +139,44 @@ namespace Reservierungen.Tests
             Assert.Equal(2, positions.Length);
             Assert.All(positions, l => Assert.Contains("[belnetorReservierungenInfoList=", l));
         }
+
+        // RES-05: deleting production order 1001 (host id 112, its order context) ends its material reservation; the sales
+        // order's reservation of the same article stays.
+        [Fact]
+        public void FaBelegDelete_EndsOnlyTheOrdersReservations()
+        {
+            var db = Path.Combine(Path.GetTempPath(), "resfa-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(db, 1, HostSession.DefaultUser);
+            HostSession.Seed(db, new[] { "vpps10.sql", "res-fa-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
+            Assert.Equal(0, RunGarritix(db, new StringWriter(), "112", "FaBelID=1001"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(new[] { 4711 }, man.MainDevice.RealConnection.Query<int>("SELECT BelID FROM abaReservierungen").ToArray());
+        }
+
+        // RES-02: the reserved quantity per batch of a process line (VorPos 11, effect 1): CH-1 6, CH-2 4.
+        [Fact]
+        public void GetChargenMengeReservierung_PerBatch()
+        {
+            using (var man = HostSession.Open(NewGxDatabase()))
+            {
+                var list = belnetor.Sage100.Integration.Reservierung.Data.ReservierungInfoData.GetChargenMengeReservierung(man, "A-100", 0, 11, 1, new[] { "CH-1", "CH-2" });
+                Assert.Equal(new[] { "CH-1:6", "CH-2:4" }, list.Select(c => c.Charge + ":" + c.Menge.ToString(System.Globalization.CultureInfo.InvariantCulture)).OrderBy(x => x).ToArray());
+            }
+        }
+
+        // RES-08: the sales entry's note on the quantity chosen (the article's running key after "::" is cut off).
+        [Fact]
+        public void MacroReservierungenInfoCalculateVK_Hinweis()
+        {
+            var output = new StringWriter();
+            var stdout = Console.Out;
+            Console.SetOut(output);
+            try
+            {
+                Assert.Equal(0, Run(NewGxDatabase(), "macro", "MacroReservierungenInfoCalculateVK", "_Artikelnummer=A-100::1", "_Menge=10", "_SumMengeReserviert=6", "_MengeOffen=10", "_MyHinweis=", "_Mengenart=0"));
+            }
+            finally { Console.SetOut(stdout); }
+            Assert.Contains("_MyHinweis = Menge ausgewählt: 6 / benötigt: 10 / offen: 4 / offen VorPos: 0", output.ToString());
+        }
     }
 }
