@@ -22,6 +22,15 @@ namespace belnetor.Sage100.Wawi.Disposition
             FertigungsauftragMengeErsetzen = 1
         }
 
+        /// <summary>
+        /// What a document split (053 BelegAufteilen, its Erfassungsart) creates: documents or planning-stack entries.
+        /// </summary>
+        public enum ExecutionType
+        {
+            ErzeugeBelege = 0,
+            ErzeugeDispostapeleintraege = 1
+        }
+
         public struct Security
         {
             public struct SecurityAppNames

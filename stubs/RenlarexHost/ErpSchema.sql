@@ -3126,3 +3126,15 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 053 (Disposition RealTimeData): the AppDesigner's screen parts (metadata provider); details of a package name it in MasterName
+CREATE TABLE USysRtdParts (
+    Name varchar(255) NOT NULL,
+    FullName varchar(255) NULL,
+    PartType smallint NOT NULL,
+    Title varchar(255) NULL,
+    KeyValue varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    PackageId varchar(255) NULL,
+    MasterName varchar(255) NULL
+)
+GO

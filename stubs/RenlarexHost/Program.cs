@@ -196,6 +196,8 @@ namespace RenlarexHost
             // name=value after the function name: the macro variables the calling macro hands over
             if (type.GetProperty("MacroTempVars", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(obj) is IDictionary<string, object> temp)
                 foreach (var kv in Pairs(args.Skip(2))) temp[kv.Key] = kv.Value;
+            // CustomParam=ID:=86 : the call's own parameter text
+            if (obj is AppLibraryExecuteBase al && Pairs(args.Skip(2)).TryGetValue("CustomParam", out var custom)) al.CustomParam = custom;
             var result = obj is AppLibraryExecuteBase a ? a.Run(man, function) : ((ClientLibraryExecuteBase)obj).Run(man, function);
             Console.WriteLine("call " + type.Name + "." + function + " = \"" + result + "\"");
             // the macro variables the call hands back
@@ -221,9 +223,19 @@ namespace RenlarexHost
             var type = assemblies.SelectMany(HostSession.Types).FirstOrDefault(t => !t.IsAbstract && (t.Name == args[0] || t.FullName == args[0])
                                      && typeof(Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase).IsAssignableFrom(t))
                        ?? throw new ArgumentException("no business process " + args[0]);
+            // ParentKey1…6=value: the drill-down keys; Service.<name>=value: the service parameters; the others: custom parameters
+            var pairs = Pairs(args.Skip(1));
             var prms = new NamedParameters();
-            prms.AddRange(Pairs(args.Skip(1)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
-            var result = ((Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase)Activator.CreateInstance(type)).Run(man, prms, null);
+            prms.AddRange(pairs.Where(kv => !kv.Key.StartsWith("ParentKey", StringComparison.OrdinalIgnoreCase) && !kv.Key.StartsWith("Service.", StringComparison.OrdinalIgnoreCase)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+            Renlarex.Shared.RealTimeData.Common.DrilldownInformation drilldown = null;
+            foreach (var kv in pairs.Where(kv => kv.Key.StartsWith("ParentKey", StringComparison.OrdinalIgnoreCase)))
+            {
+                drilldown = drilldown ?? new Renlarex.Shared.RealTimeData.Common.DrilldownInformation();
+                typeof(Renlarex.Shared.RealTimeData.Common.DrilldownKeys).GetProperty(kv.Key, BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase)?
+                    .SetValue(drilldown.Keys, new Renlarex.Shared.RealTimeData.Common.DrilldownKey { Value = kv.Value });
+            }
+            var service = pairs.Where(kv => kv.Key.StartsWith("Service.", StringComparison.OrdinalIgnoreCase)).ToDictionary(kv => kv.Key.Substring(8), kv => kv.Value);
+            var result = ((Renlarex.OfficeLine.Shared.RealTimeData.BusinessProcesses.BusinessProcessBase)Activator.CreateInstance(type)).Run(man, prms, null, drilldown, service);
             Console.WriteLine("process " + args[0] + ": " + result.Count + " row(s)" + (result.ErrorMessage != null ? ", error: " + result.ErrorMessage : ""));
             foreach (var row in result) Console.WriteLine("  " + row);
             return result.Error != null ? 3 : 0;

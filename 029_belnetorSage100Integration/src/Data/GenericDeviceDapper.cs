@@ -40,6 +40,10 @@ namespace belnetor.Sage100.Integration.Data
             return device.RealConnection().Execute(sql, parameters, device.RealTransaction(), commandTimeout);
         }
 
+        /// <summary>Dapper's form with a command type (053 runs stored procedures so); the device's transaction when none is given.</summary>
+        public static int Execute(this GenericDevice device, string sql, object param, IDbTransaction transaction, int? commandTimeout, CommandType? commandType)
+            => device.RealConnection().Execute(sql, param, transaction ?? device.RealTransaction(), commandTimeout, commandType);
+
         public static T ExecuteScalar<T>(this GenericDevice device, string sql, object param = null, int? commandTimeout = null)
             => device.RealConnection().ExecuteScalar<T>(sql, param, device.RealTransaction(), commandTimeout);
 

@@ -12,6 +12,7 @@ using Renlarex.Shared.RealTimeData.Core.Provider;
 using System.Collections.Generic;
 using System.Linq;
 using Renlarex.OfficeLine.Data;
+using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.Core.Data;
 using System.Collections;
 using belnetor.Disposition.Dispoverlauf;

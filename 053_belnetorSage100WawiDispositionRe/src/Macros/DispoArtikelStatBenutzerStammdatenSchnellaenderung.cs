@@ -61,7 +61,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
         
         // Daten auch in die Artikelstamm übernehmen
         if (wertUebernahmeArtikelstamm)
-          BusinessProcess.DisArtikelStatistikBenutzer.SaveToStammdaten(Mandant, Mandant.Id, benutzer);
+          belnetor.Sage100.Wawi.Disposition.BusinessProcess.DisArtikelStatistikBenutzer.SaveToStammdaten(Mandant, Mandant.Id, benutzer);
 
         cancel = false;
         cancelMessage = string.Empty;

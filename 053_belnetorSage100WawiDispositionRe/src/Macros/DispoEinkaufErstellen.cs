@@ -44,7 +44,7 @@ public class DispoEinkaufErstellen : MacroProcessBase
       parameterBag.ShortValues["MindestBestellMenge"] = ConversionHelper.ToInt16((object) parameters.TryGetItem("_MindestBestellMengeBeruecksichtigen")?.Value);
       DispoStapelBuildEngine dispoStapelBuildEngine = new DispoStapelBuildEngine();
       dispoStapelBuildEngine.Init(this.Mandant, this.Mandant.Id, this.Context.ApplicationDate, (short) this.Context.ApplicationYear);
-      ((BuildEngine) dispoStapelBuildEngine).Prepare((ParameterBagBase) parameterBag);
+      ((BuildEngine) dispoStapelBuildEngine).Prepare(parameterBag);
       ((BuildEngine) dispoStapelBuildEngine).Execute(0);
       // Engine errors are not thrown by Execute, so they are checked here to cancel the macro with
       // their summary.

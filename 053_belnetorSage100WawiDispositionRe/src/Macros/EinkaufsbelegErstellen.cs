@@ -45,7 +45,7 @@ public class EinkaufsbelegErstellen : MacroProcessBase
       }
       BestellungBuildEngine bestellungBuildEngine = new BestellungBuildEngine();
       bestellungBuildEngine.Init(this.Mandant, this.Mandant.Id, this.Context.ApplicationDate, (short) this.Context.ApplicationYear);
-      ((BuildEngine) bestellungBuildEngine).Prepare((ParameterBagBase) parameterBag);
+      ((BuildEngine) bestellungBuildEngine).Prepare(parameterBag);
       ((BuildEngine) bestellungBuildEngine).Execute(0);
       // Engine errors are collected rather than thrown, so they are turned into an exception to
       // cancel the macro.

@@ -42,7 +42,7 @@ public class RahmvertragEinkaufErstellen : MacroProcessBase
       parameterBag.ShortValues["Belegjahr"] = ConversionHelper.ToInt16((object) this.Context.ApplicationYear);
       RahmenvertragBuildEngine rahmenvertragBuildEngine = new RahmenvertragBuildEngine();
       rahmenvertragBuildEngine.Init(this.Mandant, this.Mandant.Id, this.Context.ApplicationDate, (short) this.Context.ApplicationYear);
-      ((BuildEngine) rahmenvertragBuildEngine).Prepare((ParameterBagBase) parameterBag);
+      ((BuildEngine) rahmenvertragBuildEngine).Prepare(parameterBag);
       ((BuildEngine) rahmenvertragBuildEngine).Execute(0);
       // Engine errors are collected rather than thrown, so they must be checked here and turned
       // into an exception to cancel the macro.

@@ -69,6 +69,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
+        /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each.</summary>
+        public List<NamedParameter> ValueList { get; set; } = new List<NamedParameter>();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
@@ -154,6 +156,8 @@ namespace Renlarex.OfficeLine.Engine
         protected Mandant Mandant { get; private set; }
         protected string FunctionName { get; private set; }
         protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        /// <summary>The call's own parameters as the AppDesigner passes them ("ID:=86;…", read with Expression.GetParameter).</summary>
+        public string CustomParam { get; set; }
 
         /// <summary>The screen's data the call works on (its child sets by name).</summary>
         protected Renlarex.Core.Data.DataContainer Data { get; private set; } = new Renlarex.Core.Data.DataContainer();

@@ -11,6 +11,11 @@ namespace Renlarex.Core.Data
 
         public static DataActionResult<T> Succeeded<T>(T data) => new DataActionResult<T> { Status = DataActionResultStatus.Ok, Data = data };
 
+        public static DataActionResult Succeeded() => new DataActionResult { Status = DataActionResultStatus.Ok };
+
+        /// <summary>The record was changed by someone else: the current state goes back with the result.</summary>
+        public static DataActionResult<T> Concurrency<T>(T data) => new DataActionResult<T> { Status = DataActionResultStatus.Concurrency, Data = data };
+
         public static DataActionResult<T> ServerError<T>(System.Exception ex)
         {
             var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };

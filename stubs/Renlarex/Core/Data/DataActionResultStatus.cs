@@ -4,6 +4,7 @@ namespace Renlarex.Core.Data
     public enum DataActionResultStatus
     {
         Ok = 0,
-        Error = 1
+        Error = 1,
+        Concurrency = 2
     }
 }

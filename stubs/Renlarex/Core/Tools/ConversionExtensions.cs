@@ -21,6 +21,8 @@ namespace Renlarex.Core.Tools
         public static decimal ToDecimal(this string value) => ConversionHelper.ToDecimal(value);
         public static System.DateTime ToDateTime(this string value) => ConversionHelper.ToDateTime(value);
         public static System.DateTime ToDateTime(this object value) => ConversionHelper.ToDateTime(value);
+        /// <summary>The value as text (053 calls the plain form by this name).</summary>
+        public static string ToString1(this object value) => ConversionHelper.ToString(value);
         public static byte ToByte(this object value) => ConversionHelper.ToByte(value);
     }
 }

@@ -30,7 +30,7 @@ namespace Renlarex.OfficeLine.Data.Entities
             // the table's user-defined fields are there (empty) on a new item as on a read one
             foreach (var column in TableColumns(device.GenericConnection, table))
                 if (column.StartsWith("USER_", StringComparison.OrdinalIgnoreCase) && UserDefinedFields[column] == null)
-                    UserDefinedFields.Add(new UserDefinedField(column, column, 0, false, null, true, null));
+                    UserDefinedFields.Add(new UserDefinedFieldValue(column, column, 0, false, null, true, null));
         }
 
         internal static IEnumerable<PropertyInfo> Columns(Type t) => t.GetProperties(BindingFlags.Public | BindingFlags.Instance)
@@ -62,7 +62,7 @@ namespace Renlarex.OfficeLine.Data.Entities
                                       : Convert.ChangeType(value, type, CultureInfo.InvariantCulture));
                 }
                 else if (name.StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
-                    UserDefinedFields.Add(new UserDefinedField(name, name, 0, false, null, true, null) { Value = value });
+                    UserDefinedFields.Add(new UserDefinedFieldValue(name, name, 0, false, null, true, null) { Value = value });
             }
         }
 

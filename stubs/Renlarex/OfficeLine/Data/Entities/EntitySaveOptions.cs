@@ -4,6 +4,8 @@ namespace Renlarex.OfficeLine.Data.Entities
     public enum EntitySaveOptions
     {
         None = 0,
+        // 053 saves a company setting with it (an update of the row)
+        SaveTo = 1,
         ForceDatabaseSave = 4,
         // 086 saves a production order whose empty user fields are left as they are
         IgnoreNullableUserDefinedFieldsNovalid = 8

@@ -36,12 +36,15 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             Schwundart = r.GetString("Schwundart");
             Schwund = r.GetDecimal("Schwund");
             Dimensionstext = r.GetString("Dimensionstext");
+            BelegHandleNachfolgerIntern = r.GetInt32("BelIDNachfolger");
         }
 
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }
         /// <summary>The handle of a position not saved yet.</summary>
         public int BelegPositionsHandleIntern { get; set; }
+        /// <summary>The production order that makes this position's material (a sub-assembly), 0 for none.</summary>
+        public int BelegHandleNachfolgerIntern { get; set; }
         public short Position { get; set; }
         /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
         public string RessourceTyp { get; set; } = string.Empty;

@@ -6,6 +6,8 @@ namespace Renlarex.Shared.RealTimeData.Common
     {
         public string Key { get; set; }
         public NamedParameters NamedParameters { get; set; } = new NamedParameters();
+        /// <summary>The version stamp of the record as the client read it.</summary>
+        public string VersionStamp { get; set; }
     }
 
     public class DataActionRequest<T> : DataActionRequest

@@ -25,6 +25,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
         public string Bezeichnung2Value => Bezeichnung2 ?? string.Empty;
         public decimal UmrechnungsfaktorEKValue => UmrechnungsfaktorEK ?? 0m;
+        public short DezimalstellenEKValue => DezimalstellenEK ?? 0;
         public short PreiseinheitEKValue => PreiseinheitEK ?? 0;
     }
 }

@@ -11,6 +11,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string PartnerId { get; set; }
         public string Bezeichnung { get; set; }
         public string Wert { get; set; }
+        public string WertValue => Wert ?? string.Empty;
         public byte[] Timestamp { get; set; }
     }
 }

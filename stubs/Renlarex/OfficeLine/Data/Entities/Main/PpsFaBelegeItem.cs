@@ -26,5 +26,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string KostenstelleValue => Kostenstelle;
         public string KostentraegerValue => Kostentraeger;
         public System.DateTime SollstartterminValue => Sollstarttermin ?? System.DateTime.MinValue;
+        // members the disposition history (053) reads: when the order was loaded into capacity planning, last change
+        public System.DateTime? IstEinlastungTermin { get; set; }
+        public System.DateTime? GeaendertAm { get; set; }
+        public System.DateTime IstEinlastungTerminValue => IstEinlastungTermin ?? System.DateTime.MinValue;
+        public System.DateTime GeaendertAmValue => GeaendertAm ?? System.DateTime.MinValue;
     }
 }
