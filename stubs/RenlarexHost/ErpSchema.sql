@@ -3138,3 +3138,6 @@ CREATE TABLE USysRtdParts (
     MasterName varchar(255) NULL
 )
 GO
+-- 052 053 (disposition production orders): the location a production order is planned for
+ALTER TABLE ELBELORPpsFaBelege ADD USER_Standort varchar(255) NULL
+GO

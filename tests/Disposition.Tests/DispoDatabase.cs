@@ -21,13 +21,28 @@ namespace Disposition.Tests
             return file;
         });
 
-        public static string NewFile()
+        /// <summary>The template with data/dispo-053-seed.sql on top (053's macros and screens).</summary>
+        private static readonly Lazy<string> Template053 = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "dispo053-template-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(Template.Value, file);
+            HostSession.Seed(file, new[] { Data("dispo-053-seed.sql") });
+            return file;
+        });
+
+        public static string NewFile() => Copy(Template.Value);
+
+        public static string NewFile053() => Copy(Template053.Value);
+
+        private static string Copy(string template)
         {
             var file = Path.Combine(Path.GetTempPath(), "dispo-" + Guid.NewGuid().ToString("N") + ".db");
-            File.Copy(Template.Value, file);
+            File.Copy(template, file);
             return file;
         }
 
         public static Mandant Open(string file = null) => HostSession.Open(file ?? NewFile(), 1, null, HostSession.DefaultUser);
+
+        public static Mandant Open053() => Open(NewFile053());
     }
 }

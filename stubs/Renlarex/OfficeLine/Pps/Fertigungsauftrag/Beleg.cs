@@ -62,7 +62,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         /// <summary>Values the caller carries with the order (the host keeps them, nothing reads them).</summary>
-        public ParameterBag Bag { get; set; }
+        public ParameterBag Bag { get; set; } = new ParameterBag();
         /// <summary>Check the capacity load when scheduling (the stand-in schedules without capacities).</summary>
         public bool KapazitaetsBelegungPruefen { get; set; }
 
@@ -72,6 +72,12 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             Belege.Clear();
             VerursacherCollection.Clear();
             Errors.Clear();
+            // a new order has every user-defined field of its table, without a value
+            UserDefinedFields.Clear();
+            if (_mandant != null)
+                foreach (var column in Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(_mandant.MainDevice.GenericConnection, "ELBELORPpsFaBelege"))
+                    if (column.StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        UserDefinedFields.Add(new UserDefinedField(column, column, 0, false, null, true, null));
         }
 
         public bool Load(int belegHandle) => Load(belegHandle, false);
@@ -222,6 +228,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>Writes the head (quantities, dates, texts), the positions' target quantities and the originators back.</summary>
         public bool Save(bool mitUnterbaugruppen)
         {
+            // a new order (no BelID yet) is written first
+            if (BelegHandle == 0 && !Create(mitUnterbaugruppen, false)) return false;
             var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET Sollmenge = @soll, Fertigungmenge = @fert, Istmenge = @ist, Sollstarttermin = @start, Sollendtermin = @ende, "
                 + "Artikelnummer = @art, Variante = @var, AuspraegungID = @aus, PlatzID = @platz, Bezeichnung1 = @bez1, Bezeichnung2 = @bez2, Matchcode = @mc WHERE Mandant = @man AND BelID = @id");
             cmd.AppendInParameter("soll", typeof(decimal), Sollmenge);
@@ -242,6 +250,14 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             {
                 Errors.AppendError(5100, "Fertigungsauftrag " + BelegHandle + " ist nicht vorhanden.");
                 return false;
+            }
+            foreach (var f in UserDefinedFields)
+            {
+                var uc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET " + f.Name + " = @v WHERE Mandant = @man AND BelID = @id");
+                uc.AppendInParameter("v", typeof(object), f.Value);
+                uc.AppendInParameter("man", typeof(short), _mandant.Id);
+                uc.AppendInParameter("id", typeof(int), BelegHandle);
+                uc.ExecuteNonQuery();
             }
             foreach (var p in Positionen)
             {
