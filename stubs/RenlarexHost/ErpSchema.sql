@@ -3141,3 +3141,6 @@ GO
 -- 052 053 (disposition production orders): the location a production order is planned for
 ALTER TABLE ELBELORPpsFaBelege ADD USER_Standort varchar(255) NULL
 GO
+-- 052 053 (disposition sales documents, stock documents screen): the location of a sales document
+ALTER TABLE ELBELORVKBelege ADD USER_Standort varchar(255) NULL
+GO

@@ -45,5 +45,50 @@ namespace Disposition.Tests
                 Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Artikelnummer = 'D-200'"));
             }
         }
+
+        // DISPO-05: the flour's framework quantity (2000 kg = 80 sacks) becomes a purchase framework contract with its
+        // first planned call-off and the contract's purchase document (052 RahmenvertragBuildEngine, macro RahmvertragEinkaufErstellen).
+        [Fact]
+        public void RahmvertragEinkaufErstellen_CreatesFrameworkContract()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                foreach (var sql in System.IO.File.ReadAllText(DispoDatabase.Data("dispo-053-rahmen.sql")).Split(new[] { "\nGO" }, StringSplitOptions.RemoveEmptyEntries))
+                    if (sql.Contains("UPDATE")) conn.Execute(sql.Substring(sql.IndexOf("UPDATE")));
+                var result = Macro(man, "RahmvertragEinkaufErstellen", out var cancel, out var msg);
+                Assert.False(cancel, msg);
+                Assert.Equal("1", result.TryGetItem("_AnzahlBelege").Value);
+                var rv = conn.QuerySingle("select Id, Typ, Kto, Rahmenmenge, Rahmenpreis, USER_Standort from ELBELORRahmenvertrag where Mandant = 1 and Artikelnummer = 'D-100'");
+                Assert.Equal("EK", (string)rv.Typ);
+                Assert.Equal("L-100", (string)rv.Kto);
+                Assert.Equal(80m, Convert.ToDecimal(rv.Rahmenmenge));
+                Assert.Equal("ohne", (string)rv.USER_Standort);
+                Assert.Equal(new DateTime(2027, 2, 1), conn.QuerySingle<DateTime>("select Datum from ELBELORRahmenvertragPositionen where RahmenId = @Id", new { Id = (long)rv.Id }));
+                Assert.Equal("L-100", conn.QuerySingle<string>("select A0Empfaenger from KHKEKBelege where Mandant = 1"));
+                Assert.Equal(rv.Id.ToString(), conn.QuerySingle<string>("select HauptId from abaDisDisponierenResult where Mandant = 1"));
+            }
+        }
+
+        // DISPO-06: the loaf's planning row becomes a sales document to the location's default customer (052
+        // VerkaufsbelegBuildEngine, macro class VerkaufsbelegErstellen): one position of 100 pieces on the row's date.
+        [Fact]
+        public void VerkaufsbelegErstellen_CreatesSalesDocument()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "VerkaufsbelegErstellen", out var cancel, out var msg, "_Belegkennzeichen=VVA");
+                Assert.False(cancel, msg);
+                Assert.Equal("1", result.TryGetItem("_AnzahlBelege").Value);
+                var conn = man.MainDevice.RealConnection();
+                var beleg = conn.QuerySingle("select BelID, Belegkennzeichen, A0Empfaenger, USER_Standort from KHKVKBelege where Mandant = 1");
+                Assert.Equal("D-500", (string)beleg.A0Empfaenger);
+                Assert.Equal("ohne", (string)beleg.USER_Standort);
+                var pos = conn.QuerySingle("select Artikelnummer, MengeBasis, Liefertermin from KHKVKBelegePositionen where BelID = @BelID", new { BelID = (long)beleg.BelID });
+                Assert.Equal("D-200", (string)pos.Artikelnummer);
+                Assert.Equal(100m, Convert.ToDecimal(pos.MengeBasis));
+                Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Artikelnummer = 'D-200'"));
+            }
+        }
     }
 }

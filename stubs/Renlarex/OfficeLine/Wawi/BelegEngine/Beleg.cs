@@ -411,6 +411,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 // the taxation, where the table has it
                 if (Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(dev.GenericConnection, Table).Contains("Besteuerung"))
                     Upsert(Table, new object[] { "Mandant", Mandant.Id, "BelID", Handle }, "Besteuerung", Besteuerung);
+                // the document's user-defined fields that have a value
+                foreach (var f in UserProperties.Where(f => f.Value != null && Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(dev.GenericConnection, Table).Contains(f.Name)))
+                    Upsert(Table, new object[] { "Mandant", Mandant.Id, "BelID", Handle }, f.Name, f.Value);
                 if (VorgangsHandle != 0)
                 {
                     Command("DELETE FROM " + Table + "Vorgaenge WHERE Mandant = @man AND BelID = @id", "man", Mandant.Id, "id", Handle).ExecuteNonQuery();
