@@ -3179,3 +3179,21 @@ ALTER TABLE KHKVKBelegeStuecklisten ADD Artikelnummer varchar(255) NULL
 GO
 ALTER TABLE KHKVKBelegeStuecklisten ADD AuspraegungID int NULL
 GO
+-- 053 (Disposition RealTimeData): the AppDesigner's screen parts (metadata provider); details of a package name it in MasterName
+CREATE TABLE USysRtdParts (
+    Name varchar(255) NOT NULL,
+    FullName varchar(255) NULL,
+    PartType smallint NOT NULL,
+    Title varchar(255) NULL,
+    KeyValue varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    PackageId varchar(255) NULL,
+    MasterName varchar(255) NULL
+)
+GO
+-- 052 053 (disposition production orders): the location a production order is planned for
+ALTER TABLE ELBELORPpsFaBelege ADD USER_Standort varchar(255) NULL
+GO
+-- 052 053 (disposition sales documents, stock documents screen): the location of a sales document
+ALTER TABLE ELBELORVKBelege ADD USER_Standort varchar(255) NULL
+GO
