@@ -52,6 +52,8 @@ namespace belnetor.Sage100.Wawi.Konditionen
             SonderPreis = 6,
             // the name the print add-in (068) gives the invoice-effective conditions it lists
             Konditionssatz = Rechnungswirksam,
+            // the name the condition info view (069) gives the staggered discounts it leaves out
+            IstRabattStaffelSatzByMenge = StaffelRabatt,
         }
 
         public enum StaffelKonditionModus : short
@@ -64,7 +66,10 @@ namespace belnetor.Sage100.Wawi.Konditionen
         public enum BasisPreisfindung
         {
             Belegdatum = 0,
-            Liefertermin = -1
+            Liefertermin = -1,
+            // names of the conditions' RealTimeData (069): the article price at the document date / delivery date
+            Produktpreis = Belegdatum,
+            ProduktpreisLiefertermin = Liefertermin
         }
 
         /// <summary>

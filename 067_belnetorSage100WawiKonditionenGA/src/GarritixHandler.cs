@@ -2,7 +2,6 @@ using System;
 using Renlarex.OfficeLine.Shared.Customizing;
 using belnetor.Sage100.Wawi.Konditionen.Data;
 using Renlarex.OfficeLine.Entities;
-using belnetor.Sage100.Wawi.Konditionen.GARRITIX.Data;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.Shared.Core;
 using belnetor.Sage100.Integration.Logging;

@@ -20,6 +20,11 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
         PosBedarfsdeckerEinkauf = 12,
         BelegErgebnis = 13,
         BelegErgebnis2 = 14,
+        // names of the conditions' RealTimeData (069): a header-text row and the percentage kinds of a discount row
+        TemplateKopftext = 15,
+        LeerProzentPix = 16,
+        VKProzentPix = 17,
+        EKProzentPix = 18,
     }
 
     /// <summary>
@@ -31,7 +36,10 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
         Gruppenkopf = 0,
         Gruppenfuss = 2,
         Text = 3,
-        Rabatt = 12
+        Rabatt = 12,
+        // names of the conditions' RealTimeData (069): blank and position-info rows are text rows as 066 makes them
+        Leerzeile = Text,
+        Positionsinfo = Text
     }
 
     public enum PreisherkunftPosTypes : short
@@ -43,6 +51,15 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
         Einkaufspreis = 4,
         Rohertrag = 5,
         Gruppenkopf = 6,
-        BedarfsdeckerEinkauf = 7
+        BedarfsdeckerEinkauf = 7,
+        // names of the conditions' RealTimeData (069); its row switch lists them apart
+        UndefinedPreisherkunft = None,
+        ArtikelPreis = Preis,
+        ArtikelRabattTyp = Rabatt,
+        TemplateInfoPosition = Text,
+        Verkaufsinfo = Gruppenkopf,
+        Absolutrabatt = 8,
+        PosRabatt = 9,
+        Nachkomma = 10
     }
 }

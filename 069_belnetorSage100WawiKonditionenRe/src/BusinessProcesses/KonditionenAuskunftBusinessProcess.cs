@@ -40,7 +40,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.BusinessProcesses
             // Tier-rate-by-quantity conditions are left out; the rest are sorted by tier quantity
             // and then by condition ID, so conditions with the same tier always show in a fixed
             // order.
-            foreach (var kondition in kondList.Where(p => p.KonditionTyp != KonditionTyp.IstRabattStaffelSatzByMenge).OrderBy(p => p.StaffelMenge).ThenBy(p => p.KonditionID))
+            foreach (var kondition in kondList.Where(p => p.KonditionTyp != Constants.KonditionTyp.IstRabattStaffelSatzByMenge).OrderBy(p => p.StaffelMenge).ThenBy(p => p.KonditionID))
             {
                 var childRow = new Row();
                 // Each row shares the column definitions of the incoming row set, so the column

@@ -80,8 +80,8 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.Helper {
                 if(clearOldMessages != null && clearOldMessages.Value) {
                     tags.Add("ClearOldMessages");
                 }
-                var isDirty1 = dataContainer.GetDataServiceContextTagValue2("IsDirty");
-                var isDirty2 = dataContainer.GetDataServiceContextTagValue("IsDirty");
+                var isDirty1 = HelperFunctions.GetDataServiceContextTagValue2(dataContainer, "IsDirty");
+                var isDirty2 = HelperFunctions.GetDataServiceContextTagValue(dataContainer, "IsDirty");
                 if(setDirtyTag != null && setDirtyTag.Value) {
                     tags.Add("SetDirtyTrue");
                 } else if(resetDirtyTag != null && resetDirtyTag.Value) {
@@ -90,7 +90,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.Helper {
                 if(tags.Any()) {
                     // Tags are joined into one separated string, for example ClearOldMessages and
                     // SetDirtyTrue together.
-                    var tagsStr = tags.CreateSeparetedString();
+                    var tagsStr = HelperFunctions.CreateSeparetedString(tags);
                     if(!String.IsNullOrEmpty(tagsStr))
                         rib.AddTags(tagsStr);
                 }
@@ -159,7 +159,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.Helper {
             var fields = new List<string>();
             fields.AddRange(CheckFieldsRepesentationPreisherkunftErfassung(
                 item, dc, "", representationMode));
-            return fields.CreateSeparetedString();
+            return HelperFunctions.CreateSeparetedString(fields);
         }
 
         private static string GetDisabledHiddenReadOnlyFieldsPreisherkunft(PreisherkunftItem item
@@ -171,7 +171,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.Helper {
             string dtoChildName = "PreisherkunftCollection";
             fields.AddRange(CheckFieldsRepesentationPreisherkunft(item, dc, dtoChildName, 
                 representationMode, nurLesen));
-            return fields.CreateSeparetedString();
+            return HelperFunctions.CreateSeparetedString(fields);
         }
 
         private static IList<string> CheckFieldsRepesentationPreisherkunftErfassung(

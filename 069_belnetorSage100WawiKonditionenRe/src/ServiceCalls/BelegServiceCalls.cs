@@ -178,7 +178,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.ServiceCalls
 
         // A light calculation after grouping refreshes totals for the new position order without
         // re-running the full condition calculation.
-        beleg.Calculate(fullCalc: false);
+        beleg.Calculate(calcPos: false);
         // -1 marks the document as modified so the changes are saved.
         beleg.Bag.ShortValues["IsDirty"] = -1;
       }

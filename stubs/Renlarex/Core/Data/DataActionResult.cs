@@ -22,5 +22,20 @@ namespace Renlarex.Core.Data
     public class DataActionResult<T> : DataActionResult
     {
         public T Data { get; set; }
+
+        /// <summary>The record was not found (069).</summary>
+        public static DataActionResult<T> NotFound()
+        {
+            var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = "Not found.", MessageCode = "NOTFOUND" });
+            return r;
+        }
+
+        public static DataActionResult<T> ServerError(string message, System.Exception ex)
+        {
+            var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = message, StackTrace = ex?.StackTrace });
+            return r;
+        }
     }
 }

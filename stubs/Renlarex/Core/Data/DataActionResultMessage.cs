@@ -14,6 +14,9 @@ namespace Renlarex.Core.Data
     {
         Info = 0,
         Warning = 1,
-        Error = 2
+        Error = 2,
+        // names of the conditions' RealTimeData (069)
+        Information = Info,
+        Informational = Info
     }
 }

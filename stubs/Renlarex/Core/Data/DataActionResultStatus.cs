@@ -4,6 +4,8 @@ namespace Renlarex.Core.Data
     public enum DataActionResultStatus
     {
         Ok = 0,
-        Error = 1
+        Error = 1,
+        // done, with warnings or notes for the user (069)
+        OkWarning = 2
     }
 }

@@ -47,6 +47,13 @@ namespace Renlarex.Core.Data
             if (type == typeof(bool)) return (T)(object)Renlarex.Core.Tools.ConversionHelper.ToBoolean(v);
             return (T)Convert.ChangeType(v, type, System.Globalization.CultureInfo.InvariantCulture);
         }
+        // the typed reads of the conditions' RealTimeData (069)
+        public short GetInt16(string name) => GetValue<short>(name);
+        public int GetInt32(string name) => GetValue<int>(name);
+        /// <summary>The hidden, disabled and read-only fields and tags the answer carries to the client (069).</summary>
+        private Renlarex.Shared.SData.Syndication.RepresentationInformation _representation;
+        public Renlarex.Shared.SData.Syndication.RepresentationInformation GetRepresentationInformation() => _representation;
+        public void SetRepresentationInformation(Renlarex.Shared.SData.Syndication.RepresentationInformation info) => _representation = info;
         public bool TryGetValue(string name, out object value) => _fields.TryGetValue(name, out value);
         public void Fill(string name, object value) => _fields[name] = value;
 

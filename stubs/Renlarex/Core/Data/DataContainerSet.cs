@@ -10,5 +10,13 @@ namespace Renlarex.Core.Data
     /// <summary>A child table of typed containers.</summary>
     public class DataContainerSet<T> : List<T> where T : DataContainer
     {
+        /// <summary>The same containers as an untyped set (069 stores its typed child set as one).</summary>
+        public static implicit operator DataContainerSet(DataContainerSet<T> set)
+        {
+            if (set == null) return null;
+            var r = new DataContainerSet();
+            r.AddRange(set);
+            return r;
+        }
     }
 }

@@ -52,6 +52,16 @@ namespace Renlarex.OfficeLine.Shared.RealTimeData
                 if (!container.ContainsField(f.Name)) container.Fill(f.Name, null);
         }
 
+        /// <summary>Adds the message an Execute hands back (069, 087) to the answer's messages: an error when
+        /// <paramref name="asError"/>, else a note; the status becomes Error / OkWarning. Nothing when the text is empty.</summary>
+        protected void BuildResultMessages(DataContainer data, bool asError, bool asInfo, string text,
+            ref DataActionResultStatus status, ref System.Collections.Generic.List<DataActionResultMessage> messages)
+        {
+            if (string.IsNullOrEmpty(text) || !(asError || asInfo)) return;
+            messages.Add(new DataActionResultMessage { Severity = asError ? DataActionResultMessageSeverity.Error : DataActionResultMessageSeverity.Info, Message = text });
+            status = asError ? DataActionResultStatus.Error : DataActionResultStatus.OkWarning;
+        }
+
         private DataActionResult<T> NotSupported<T>()
         {
             var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };

@@ -177,7 +177,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).
         /// False (with an error on the document) when the article does not exist.</summary>
-        public bool SetArtikel(string artikelnummer, int auspraegungsHandle)
+        public bool SetArtikel(string artikelnummer, int auspraegungsHandle = 0)
         {
             Artikelnummer = artikelnummer;
             AuspraegungsHandle = auspraegungsHandle;

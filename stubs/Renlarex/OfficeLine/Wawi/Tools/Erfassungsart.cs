@@ -69,5 +69,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the RENROZO batches (086): the purchase capture by its number, a new order-related purchase order
         e4100 = Einkauf,
         BestellungAuftragsbezogenNeu = Einkauf,
+        // name of the conditions' RealTimeData (069): a customer invoice is a sales capture
+        LiteraDebitorenRechnung = Verkauf,
     }
 }

@@ -52,6 +52,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Vorlauf = 27,
         Fremdartikelstueckliste = 28,
         // name of the pallet code (095): the header line of a bill of materials
-        Stuecklistenheader = Stkl
+        Stuecklistenheader = Stkl,
+        // names of the conditions' RealTimeData (069): bill-of-materials and variant articles
+        Stücklistenartikel = Stkl,
+        Variantenartikel = Artikel
     }
 }

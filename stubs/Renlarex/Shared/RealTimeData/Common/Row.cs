@@ -15,6 +15,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         }
 
         public IEnumerable<KeyValuePair<string, object>> Values => _values;
+        /// <summary>The column names of the row set the row belongs to.</summary>
+        public List<string> Columns { get; set; } = new List<string>();
 
         public void Fill(string name, object value) => _values[name] = value;
 
