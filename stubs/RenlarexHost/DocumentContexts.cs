@@ -67,6 +67,9 @@ namespace RenlarexHost
                 case L.EKBelegSave:
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
                 case L.VKBelegPositionClone:
+                // the conditions (067): a position copied (also across two documents)
+                case L.BelegpositionAfterCopy:
+                case L.BelegpositionAfterCopy2HBelege:
                 case L.VKBelegPositionCopyValues:
                 case L.PositionsKopieren_VK_rechterlinker:
                 case L.PositionsKopieren_VK_rechterOrderer:
@@ -81,11 +84,18 @@ namespace RenlarexHost
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
                 case L.VkBelegPositionSetArtikel:
                 case L.EkBelegPositionSetArtikel:
+                // the conditions (067): a position transformed, its article or quantity set, deleted
+                case L.BelegpositionAfterTransform:
+                case L.BelegpositionAfterSetArtikelAnzahl:
+                case L.BelegpositionAfterSetMenge:
+                case L.BelegpositionAfterDelete:
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
+                case L.BelegProxyAfterTransformVorgang:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
                 case L.belCustomizingTransform:
+                case L.BelegAfterTransform:
                     // the transformed document (BelID) and its source document (QuellBelID)
                     return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var q) ? int.Parse(q, CultureInfo.InvariantCulture) : 0);
                 case L.VerkaufBelegToLieferschein:
@@ -153,6 +163,7 @@ namespace RenlarexHost
                 case L.EKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 case L.PelriroUebergabeVk:
+                case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
                 // the additional costs' document events (184): before save, archive save, after save/delete
@@ -169,10 +180,12 @@ namespace RenlarexHost
                 case L.BelegVorsystemAfterDelete:
                     return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
                 case L.BelegToBelegContainer:
+                case L.BelegProxyToContainer:
                 case L.BelegToBelegProxyContainer:
                     PrintContainer = container;
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
                 case L.BelegContainerToBeleg:
+                case L.BelegProxyFromContainer:
                 case L.BelegProxyContainerToBeleg:
                     return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
                 // extended tax cases (099) and customer/supplier maintenance (137): save and check, transform, article set,
@@ -217,9 +230,11 @@ namespace RenlarexHost
                     PrintContainer = container;
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
                 case L.BelegPositionToDataContainer:
+                case L.Belegposition_BelegProxyToContainer:
                     PrintContainer = container;
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.DataContainerToBelegPosition:
+                case L.Belegposition_BelegProxyFromContainer:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 case L.BelegProxyBeforeSave:
                 case L.BelegProxyBeforeSaveUndClose:

@@ -19,6 +19,22 @@ namespace Konditionen.Tests
             return file;
         });
 
+        // the seed of the conditions' GARRITIX and RealTimeData jobs on top (konditionen-rtd-seed.sql)
+        private static readonly Lazy<string> RtdTemplate = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "kond-rtd-template-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(Template.Value, file);
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "konditionen-rtd-seed.sql") });
+            return file;
+        });
+
+        public static string NewRtdFile()
+        {
+            var file = Path.Combine(Path.GetTempPath(), "kond-rtd-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(RtdTemplate.Value, file);
+            return file;
+        }
+
         public static string NewFile()
         {
             var file = Path.Combine(Path.GetTempPath(), "kond-" + Guid.NewGuid().ToString("N") + ".db");

@@ -11,5 +11,10 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
 
         public Transaktion Transaktion { get; }
         public int Tan { get; }
+
+        /// <summary>After the hand-over to accounting (AfterPelriroUebergabe): the transaction number Tan=<n> of the bag.</summary>
+        public static GarritixContextTransaktionTanStateAttribAdresse FromBag(Mandant mandant, ParameterBag bag)
+            => new GarritixContextTransaktionTanStateAttribAdresse(mandant, GarritixDefinitionManager.GarritixListId.AfterPelriroUebergabe, new Transaktion(mandant),
+                   bag.StringValues.ContainsKey("Tan") ? int.Parse(bag.StringValues["Tan"], System.Globalization.CultureInfo.InvariantCulture) : 0);
     }
 }

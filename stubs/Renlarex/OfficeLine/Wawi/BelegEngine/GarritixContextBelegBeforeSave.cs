@@ -6,11 +6,12 @@ using Renlarex.Core.Data;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
-    public class GarritixContextBelegBeforeSave : GarritixContextEngine
+    // a document context (the conditions, 067, read BelegBeforeSave as one)
+    public class GarritixContextBelegBeforeSave : GarritixContextBeleg
     {
-        public GarritixContextBelegBeforeSave(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg) : base(mandant, listId) { Beleg = beleg; }
+        public GarritixContextBelegBeforeSave(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg) : base(mandant, listId, beleg) { Beleg = beleg; }
 
-        public Beleg Beleg { get; }
+        public new Beleg Beleg { get; }
         /// <summary>Set by a handler: the engine does not save the document.</summary>
         public bool DoNotSave { get; set; }
     }
