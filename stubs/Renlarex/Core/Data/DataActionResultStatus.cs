@@ -5,6 +5,8 @@ namespace Renlarex.Core.Data
     {
         Ok = 0,
         Error = 1,
-        Concurrency = 2
+        Concurrency = 2,
+        // done, with warnings or notes for the user (069)
+        OkWarning = 3
     }
 }

@@ -54,6 +54,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // name of the pallet code (095): the header line of a bill of materials
         Stuecklistenheader = Stkl,
         // name of the availability (101)
-        ArtikelOhneBestand = Artikel
+        ArtikelOhneBestand = Artikel,
+        // names of the conditions' RealTimeData (069): bill-of-materials and variant articles
+        Stücklistenartikel = Stkl,
+        Variantenartikel = Artikel
     }
 }
