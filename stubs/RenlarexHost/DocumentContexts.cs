@@ -152,6 +152,16 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.EKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                // the additional costs' transform events (184): a position loaded for the transform, the transformed
+                // document (BelID) after the transform with its source (QuellBelID), position values copied
+                case L.BelegPositionLoadForTransform:
+                case L.BelegPositionVorsystemLoadForTransform:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.BelegAfterTransform:
+                case L.BelegVorsystemAfterTransform:
+                    var ursprung = new Beleg(man, beleg.Erfassungsart);
+                    var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
+                    return new GarritixContextBelegProxyAfterTransform(beleg, qb, ursprung.Load(qb) ? ursprung : null);
                 case L.PelriroUebergabeVk:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
@@ -196,6 +206,13 @@ namespace RenlarexHost
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.BelegdruckPositionKopf:
                 case L.BelegdruckSummenfooter:
+                // the additional costs' print lists (147): foot text of a direct invoice, order/delivery-note positions
+                case L.DirektrechnungFusstext:
+                case L.DirektrechnungFusstext2:
+                case L.AufArtikelposition:
+                case L.AufAuftragPos:
+                case L.LsArtikelpos:
+                case L.LsArtikelposLts:
                     return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
                     {
                         ConnectionID = args.TryGetValue("ConnectionID", out var cid2) ? int.Parse(cid2, CultureInfo.InvariantCulture) : 1,

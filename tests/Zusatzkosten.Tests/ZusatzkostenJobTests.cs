@@ -176,5 +176,61 @@ namespace Zusatzkosten.Tests
                 Assert.False(LicenseProvider.HatLizenzZusatzkostenMitBelegzuordnung(man, true));
             }
         }
+
+        /// <summary>The print handler of the additional costs on a print context of the goods receipt (connection 7).</summary>
+        private static bool FirePrint(Mandant man, Beleg beleg, L list)
+        {
+            GarritixDefinitionManager.Clear();
+            GarritixDefinitionManager.Register(new belnetor.Sage100.Wawi.Zusatzkosten.Print.GarritixHandler());
+            return GarritixDefinitionManager.Fire(new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, list, beleg, null) { ConnectionID = 7, InfodruckDatum = DateTime.Today });
+        }
+
+        // ZK-11: printing the order positions writes the document's costs and their split into the print tables; the
+        // foot text of a direct invoice clears them again for this connection.
+        [Fact]
+        public void Print_WritesCostsAndSplitThenClears()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                Assert.True(FirePrint(man, beleg, L.AufArtikelposition));
+                var c = man.MainDevice.RealConnection;
+                Assert.Equal(new[] { "FRACHT", "ZOLL" }, c.Query<string>("SELECT Kostenart FROM tAbaPrintZusatzkostenEK WHERE BelID = 2 ORDER BY Kostenart").ToArray());
+                Assert.Equal(30m, c.QueryFirst<decimal>("SELECT SUM(BetragEW) FROM tAbaPrintZusatzkostenSplitEK WHERE BelPosID = 401"));
+                Assert.True(FirePrint(man, beleg, L.DirektrechnungFusstext));
+                Assert.Equal(0, c.QueryFirst<int>("SELECT COUNT(*) FROM tAbaPrintZusatzkostenEK"));
+            }
+        }
+
+        // ZK-12: the legacy print add-in (print mode 3: add-in and report engine) creates its tables in the DAO print
+        // database at the document head and writes the costs and their split there at the foot text.
+        [Fact]
+        public void PrintAddIn_FillsDaoPrintDatabase()
+        {
+            var printFile = Path.Combine(Path.GetTempPath(), "zk-print-" + Guid.NewGuid().ToString("N") + ".mdb");
+            using (var man = HostSession.Open(NewDatabase()))
+            using (var printDb = new DAO.DBEngine().OpenDatabase(printFile))
+            {
+                man.MainDevice.RealConnection.Execute("INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 40029, 0, '*', '3')");
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                GarritixDefinitionManager.Clear();
+                GarritixDefinitionManager.Register(new belnetor.Sage100.Wawi.Zusatzkosten.Print.GarritixHandlerPrintAddIn());
+                foreach (var list in new[] { "PrintEKBelegKopf", "PrintEKFusstext" })
+                {
+                    var ctx = new GarritixContextEngine(man, L.BelegLoad);
+                    ctx.Bag.ObjectValues["PrintEKDataBase"] = printDb;
+                    ctx.Bag.ObjectValues["PrintEKBeleg"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg);
+                    ctx.Bag.IntegerValues["PrintEKIndex"] = 2;
+                    Assert.True(man.ExecuteGARRITIX(list, ctx));
+                }
+                var rs = printDb.OpenRecordset("SELECT Kostenart, ID FROM abaTblPrintZusatzkosten ORDER BY Kostenart");
+                Assert.Equal(2, rs.RecordCount);
+                Assert.Equal("FRACHT", rs.Fields["Kostenart"].Value);
+                Assert.Equal(1L, Convert.ToInt64(rs.Fields["ID"].Value));
+                Assert.Equal(30m, Convert.ToDecimal(printDb.OpenRecordset("SELECT SUM(BetragEW) AS s FROM abaTblPrintZusatzkostenSplit WHERE BelPosID = 401").Fields["s"].Value));
+            }
+        }
     }
 }

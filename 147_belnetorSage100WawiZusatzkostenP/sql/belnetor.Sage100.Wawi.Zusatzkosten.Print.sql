@@ -1,0 +1,98 @@
+-- Additional-costs print (147): the costs of a printed document and their split onto its positions, per print
+-- connection (ConnID) and print line (ID); t…VK for sales, t…EK for purchase documents.
+CREATE TABLE tAbaPrintZusatzkostenVK (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    InfodruckId int NULL,
+    InfodruckDatum datetime NULL,
+    DruckIndex smallint NULL,
+    BelID int NULL,
+    ZusatzkostenID int NULL,
+    Kostenart varchar(20) NULL,
+    Bezeichnung varchar(50) NULL,
+    GesamtBetragEW decimal(19,6) NULL,
+    UmlageBasis decimal(19,6) NULL,
+    UmlageBasisME varchar(5) NULL,
+    Umlageverfahren smallint NULL,
+    UmlageverfahrenBezeichnung varchar(50) NULL,
+    Preisfindung smallint NULL,
+    Betrag decimal(19,6) NULL,
+    Prozentsatz decimal(19,6) NULL,
+    Kreditor varchar(20) NULL,
+    KreditorBezeichnung varchar(50) NULL,
+    Sachkonto varchar(20) NULL,
+    Gegenkonto varchar(20) NULL,
+    Prioritaet smallint NULL,
+    Wkz varchar(3) NULL,
+    Rechnungskostenart varchar(20) NULL
+)
+GO
+CREATE TABLE tAbaPrintZusatzkostenEK (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    InfodruckId int NULL,
+    InfodruckDatum datetime NULL,
+    DruckIndex smallint NULL,
+    BelID int NULL,
+    ZusatzkostenID int NULL,
+    Kostenart varchar(20) NULL,
+    Bezeichnung varchar(50) NULL,
+    GesamtBetragEW decimal(19,6) NULL,
+    UmlageBasis decimal(19,6) NULL,
+    UmlageBasisME varchar(5) NULL,
+    Umlageverfahren smallint NULL,
+    UmlageverfahrenBezeichnung varchar(50) NULL,
+    Preisfindung smallint NULL,
+    Betrag decimal(19,6) NULL,
+    Prozentsatz decimal(19,6) NULL,
+    Kreditor varchar(20) NULL,
+    KreditorBezeichnung varchar(50) NULL,
+    Sachkonto varchar(20) NULL,
+    Gegenkonto varchar(20) NULL,
+    Prioritaet smallint NULL,
+    Wkz varchar(3) NULL,
+    Rechnungskostenart varchar(20) NULL
+)
+GO
+CREATE TABLE tAbaPrintZusatzkostenSplitVK (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    InfodruckId int NULL,
+    InfodruckDatum datetime NULL,
+    DruckIndex int NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    ZusatzkostenID int NULL,
+    SplitID int NULL,
+    Faktor float NULL,
+    BetragEW decimal(19,6) NULL,
+    UmlageBasis decimal(19,6) NULL,
+    UmlageBasisME varchar(5) NULL,
+    Wkz varchar(3) NULL,
+    Position varchar(50) NULL,
+    Artikelnummer varchar(50) NULL,
+    ArtikelBezeichnung1 varchar(50) NULL,
+    RahmenvertragId int NULL
+)
+GO
+CREATE TABLE tAbaPrintZusatzkostenSplitEK (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    InfodruckId int NULL,
+    InfodruckDatum datetime NULL,
+    DruckIndex int NULL,
+    BelID int NULL,
+    BelPosID int NULL,
+    ZusatzkostenID int NULL,
+    SplitID int NULL,
+    Faktor float NULL,
+    BetragEW decimal(19,6) NULL,
+    UmlageBasis decimal(19,6) NULL,
+    UmlageBasisME varchar(5) NULL,
+    Wkz varchar(3) NULL,
+    Position varchar(50) NULL,
+    Artikelnummer varchar(50) NULL,
+    ArtikelBezeichnung1 varchar(50) NULL,
+    RahmenvertragId int NULL
+)
+GO
