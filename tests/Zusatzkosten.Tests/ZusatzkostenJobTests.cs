@@ -232,5 +232,25 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(30m, Convert.ToDecimal(printDb.OpenRecordset("SELECT SUM(BetragEW) AS s FROM abaTblPrintZusatzkostenSplit WHERE BelPosID = 401").Fields["s"].Value));
             }
         }
+
+        // ZK-05: the document's costs travel in the proxy's data container: written from the loaded goods receipt, read
+        // back into a second copy of it that has none loaded.
+        [Fact]
+        public void ProxyContainer_CarriesCostsToOtherDocument()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                var container = new Renlarex.Core.Data.DataContainer();
+                Assert.True(GarritixDefinitionManager.Fire(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyBelegToContainer(man, L.BelegToBelegProxyContainer, beleg, container)));
+                var copy = new Beleg(man, Erfassungsart.Einkauf);
+                Assert.True(copy.Load(2));
+                Assert.True(GarritixDefinitionManager.Fire(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyContainerToBeleg(man, L.BelegProxyContainerToBeleg, copy, container)));
+                var kosten = BasicFunctions.GetBelegZusatzkosten(man, copy);
+                Assert.Equal(new[] { "FRACHT", "ZOLL" }, kosten.Select(k => k.Kostenart).OrderBy(k => k).ToArray());
+                Assert.Equal(30m, kosten.SelectMany(k => k.ZusatzkostenSplit).Sum(x => x.BetragEW));
+            }
+        }
     }
 }

@@ -111,6 +111,8 @@ namespace Renlarex.OfficeLine.Engine
         }
     }
 
+    /// <remarks>An open company session: serializers (JSON of objects that hold it) write none of its members.</remarks>
+    [System.Runtime.Serialization.DataContract]
     public class Mandant : MandantBase
     {
         public Mandant(Session session, short id, GenericDevice device) : base(id, device, session.Credential.Name)

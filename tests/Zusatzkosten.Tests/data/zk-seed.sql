@@ -21,3 +21,6 @@ UPDATE abaEKBelegeZusatzkosten SET GesamtBetragEW = BetragEW, Betrag = BetragEW,
 GO
 UPDATE abaEKBelegeZusatzkostenSplit SET SplitID = ID, AenderungsNr = 0 WHERE Mandant = 1 AND BelID = 2
 GO
+-- the customs refer to the purchase order EK 1 (a reference names its document's kind)
+UPDATE abaEKBelegeZusatzkosten SET ReferenzTyp = 'EK' WHERE Mandant = 1 AND BelID = 2 AND ReferenzBelID = 1
+GO
