@@ -150,5 +150,54 @@ namespace Chargenkosten.Tests
                 Assert.NotEqual(0, errors.NumberOfErrors);
             }
         }
+
+        /// <summary>A company of data/ with the production feedback of chk-pps-seed.sql.</summary>
+        private static string NewPpsDatabase()
+        {
+            var file = NewDatabase();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "chk-pps-seed.sql") });
+            return file;
+        }
+
+        // CHK-07: the next level of batch CH-1 (macro InitChargenPreisNextLevel, production orders: type 7) is the batch
+        // P-1 of F-100 that FA 5001 made from it, with its material and work costs per unit and in total; a call
+        // without a connection writes nothing.
+        [Fact]
+        public void InitChargenPreisNextLevel_FindsBatchesMadeFromSource()
+        {
+            var db = NewPpsDatabase();
+            Assert.Equal(0, Run(db, "macro", "InitChargenPreisNextLevel", "ConnID=0", "Artikelnummer=A-100", "AuspraegungID=0", "ersterZugang=2026-12-01", "letzterZugang=2026-12-31", "Typ=7"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaTmpChargenPreisNextLevel"));
+            Assert.Equal(0, Run(db, "macro", "InitChargenPreisNextLevel", "ConnID=7", "Artikelnummer=A-100", "AuspraegungID=0", "ersterZugang=2026-12-01", "letzterZugang=2026-12-31", "Typ=7"));
+            using (var man = HostSession.Open(db))
+            {
+                var row = man.MainDevice.RealConnection.QuerySingle("SELECT Artikelnummer, Charge, BelID, Menge, MaKostenGesamt, ApKostenGesamt FROM abaTmpChargenPreisNextLevel WHERE ConnID = 7");
+                Assert.Equal("F-100", (string)row.Artikelnummer);
+                Assert.Equal("P-1", (string)row.Charge);
+                Assert.Equal(5001L, (long)row.BelID);
+                Assert.Equal(60m, Convert.ToDecimal(row.MaKostenGesamt));
+                Assert.Equal(15m, Convert.ToDecimal(row.ApKostenGesamt));
+            }
+        }
+
+        // CHK-06: the accounting hand-over of the finished production order FA 5001 (macro FibuUebergabe; 029's licence check
+        // answers true as written) takes the order's consumed batch CH-1 with the order's cost unit; on this company it
+        // writes no posting row.
+        [Fact]
+        public void FibuUebergabe_TakesOrderBatchesWithCostUnit()
+        {
+            var db = NewPpsDatabase();
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(new[] { 5001 }, belnetor.Sage100.Wawi.Chargenkosten.DataAccess.FaBelegeData.GetFaBelegePelriroUebergabe(man, 0, 0, DateTime.MinValue, DateTime.MinValue).ToArray());
+                var chargen = belnetor.Sage100.Wawi.Chargenkosten.DataAccess.FaChargeBuchungenData.GetFaChargen(man, 5001);
+                Assert.Equal(new[] { "CH-1" }, chargen.Select(c => c.Charge).ToArray());
+                Assert.All(chargen, c => Assert.Equal("F100", c.KostenTraeger));
+            }
+            Assert.Equal(0, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaPPSFaBelegeFibu"));
+        }
     }
 }

@@ -24,3 +24,7 @@ GO
 -- the customs refer to the purchase order EK 1 (a reference names its document's kind)
 UPDATE abaEKBelegeZusatzkosten SET ReferenzTyp = 'EK' WHERE Mandant = 1 AND BelID = 2 AND ReferenzBelID = 1
 GO
+-- framework contract 9 of supplier K200 for A-100 with freight 0.50 in slot 1
+INSERT INTO ELBELORRahmenvertrag (Id, Mandant, Typ, Matchcode, Artikelnummer, AuspraegungId, Kto, Rahmenmenge, Rahmenpreis, Wkz, USER_Zk1Kostenart, USER_Zk1Betrag, USER_Zk1Prozentsatz)
+VALUES (9, 1, 'EK', 'RV A-100', 'A-100', 0, 'K200', 1000, 0.25, 'EUR', 'FRACHT', 0.5, 0)
+GO

@@ -21,3 +21,10 @@ ALTER TABLE ELBELORVKBelegePositionen ADD USER_ZusatzKostenGesamtEW decimal(19,6
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD USER_GesamtpreisInternEwFibu decimal(19,6) NULL
 GO
+-- the framework contract's additional costs (slot 1: cost type, amount, percentage)
+ALTER TABLE ELBELORRahmenvertrag ADD USER_Zk1Kostenart varchar(20) NULL
+GO
+ALTER TABLE ELBELORRahmenvertrag ADD USER_Zk1Betrag decimal(19,6) NULL
+GO
+ALTER TABLE ELBELORRahmenvertrag ADD USER_Zk1Prozentsatz decimal(19,6) NULL
+GO

@@ -13,8 +13,8 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         public string Wkz { get; set; }
         public int Periode { get; set; }
         public int SitzungsHandle { get; set; }
-        public Konto KontoSoll { get; set; }
-        public Konto KontoHaben { get; set; }
+        public Konto KontoSoll { get; set; } = new Konto();
+        public Konto KontoHaben { get; set; } = new Konto();
         public DateTime BelegDatum { get; set; }
         public DateTime BuchungsDatum { get; set; }
         public string BelegNummer { get; set; }

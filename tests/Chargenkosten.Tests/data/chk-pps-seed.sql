@@ -1,0 +1,20 @@
+-- Production feedback for the batch-cost jobs (CHK-03, 04, 06, 07), on top of chk-seed.sql: production order FA 5001
+-- made 10 pieces of F-100 in batch P-1 (feedback 9002, type 2) from 20 pieces of A-100 batch CH-1 (feedback 9001,
+-- type 6: withdrawal), both started on 2026-12-16.
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Artikelgruppe, Basismengeneinheit, Lagerfuehrung, Aktiv) VALUES ('F-100', 1, 'Baugruppe F', 'BAUGRUPPE F', 'FERTIG', 'Stk', -1, -1)
+GO
+INSERT INTO ELBELORPpsRueckmeldungen (RueckmeldungID, Mandant, Artikelnummer, AuspraegungID, BelID, BelPosID, Typ, Menge, DatumZeitStart, BatchID)
+VALUES (9001, 1, 'A-100', 0, 5001, 50011, 6, 20, '2026-12-16 08:00:00', 1), (9002, 1, 'F-100', 0, 5001, 50010, 2, 10, '2026-12-16 08:00:00', 1)
+GO
+INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, BatchID, Charge, Menge) VALUES (1, 9001, 1, 'CH-1', 20), (1, 9002, 1, 'P-1', 10)
+GO
+INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, USER_EK, USER_KostenMaterial, USER_KostenArbeitsplatz) VALUES (1, 'F-100', 0, 'P-1', 0, 6, 1.5)
+GO
+-- the batches' own cost centre and cost unit (user fields of the batch, used before the order's)
+ALTER TABLE ELBELORChargen ADD USER_Kostenstelle varchar(20) NULL
+GO
+ALTER TABLE ELBELORChargen ADD USER_Kostentraeger varchar(20) NULL
+GO
+-- the production order FA 5001 (F-100, 10 pieces), finished on 2026-12-16, cost centre 4000, cost unit F100
+INSERT INTO ELBELORPpsFaBelege (Mandant, BelID, Artikelnummer, AuspraegungID, Sollmenge, Istmenge, Istendtermin, IstBeendet, Kostenstelle, Kostentraeger) VALUES (1, 5001, 'F-100', 0, 10, 10, '2026-12-16', -1, '4000', 'F100')
+GO
