@@ -16,6 +16,21 @@ Public Module TestDatabase
             Return file
         End Function)
 
+    Private ReadOnly PpsTemplate As New Lazy(Of String)(
+        Function()
+            Dim file = Path.Combine(Path.GetTempPath(), "t25-pps-template-" & Guid.NewGuid().ToString("N") & ".db")
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser)
+            HostSession.Seed(file, {"vpps10.sql", "vpps09-seed.sql"}.Select(Function(s) Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", s)))
+            Return file
+        End Function)
+
+    ''' <summary>A company with production order 1001 (vpps10.sql) and the total-completion settings of vpps09-seed.sql.</summary>
+    Public Function NewPpsFile() As String
+        Dim file = Path.Combine(Path.GetTempPath(), "t25-pps-" & Guid.NewGuid().ToString("N") & ".db")
+        IO.File.Copy(PpsTemplate.Value, file)
+        Return file
+    End Function
+
     Public Function NewFile() As String
         Dim file = Path.Combine(Path.GetTempPath(), "t25-" & Guid.NewGuid().ToString("N") & ".db")
         IO.File.Copy(Template.Value, file)
