@@ -20,7 +20,7 @@ Public Class LicenseProvider
 
         ' GetLicense returns Nothing when the licence cannot be initialised. Edit is then skipped
         ' without notice, and the reasons end up in errors.
-        Dim objSyraTor As valvaTra.syraTor = Security.GetLicense(man, securityId, errors)
+        Dim objSyraTor As valvaTra.abaLicense = Security.GetLicense(man, securityId, errors)
 
         If Not objSyraTor Is Nothing Then
             objSyraTor.Edit()

@@ -149,10 +149,10 @@ Public Class Security
     ''' <remarks>
     ''' Je einer AddIn eine Lizenz.
     ''' </remarks>
-    Public Shared Function GetLicense(ByVal man As Mandant, ByVal securityApp As UIEnum.SECURITY_APPS, ByVal errors As ApplicationStateInfo) As valvaTra.syraTor
+    Public Shared Function GetLicense(ByVal man As Mandant, ByVal securityApp As UIEnum.SECURITY_APPS, ByVal errors As ApplicationStateInfo) As valvaTra.abaLicense
 
         ' Default-Rückgabe
-        Dim objLicense As valvaTra.syraTor = Nothing
+        Dim objLicense As valvaTra.abaLicense = Nothing
         ' Collects the messages from bInit and bRead. They are copied into errors in a single step
         ' once both have run.
         Dim tmpErrors As New valvaTra.LicErrorCollection()
@@ -170,7 +170,7 @@ Public Class Security
                 ' This list must cover the same values as GetSecurityAppName. A value missing here
                 ' is rejected even if it has a name.
                 Case UIEnum.SECURITY_APPS.SECURITY_APP_UI_PELRIRO, UIEnum.SECURITY_APPS.SECURITY_APP_UI_ARTIKEL, UIEnum.SECURITY_APPS.SECURITY_APP_UI_ABSATZ, UIEnum.SECURITY_APPS.SECURITY_APP_UI_BELEGE, UIEnum.SECURITY_APPS.SECURITY_APP_UI_PALETTEN, UIEnum.SECURITY_APPS.SECURITY_APP_UI_ADRESSEN
-                    objLicense = New valvaTra.syraTor()
+                    objLicense = New valvaTra.abaLicense()
                     licMessage = Security.GetSecurityAppName(securityApp)
                     ' bInit receives both the numeric enum value and its name. A False result
                     ' discards the object, and the reasons remain in tmpErrors for the copy below.
@@ -254,7 +254,7 @@ Public Class Security
             man.ParameterBag.ObjectValues.Item(_sec_semaphore_Prefix & CStr(securityApp)) = oAddIn
         End If
 
-        Dim securityApplication As valvaTra.syraTor
+        Dim securityApplication As valvaTra.abaLicense
         ' GetLicense may already have added its own errors before the 2001 entry below.
         securityApplication = Security.GetLicense(man, securityApp, errors)
 

@@ -12,6 +12,8 @@ Public Class UIEnum
         SECURITY_APP_UI_ADRESSEN = 79
         SECURITY_APP_UI_PELRIRO = 7
         SECURITY_APP_UI_ABSATZ = 40
+        ' the name 142 gives the booking import of the accounting (Pelriro)
+        GWSTASKJ = SECURITY_APP_UI_PELRIRO
 
         SECURITY_APP_UI_CUSTOM = 99
     End Enum

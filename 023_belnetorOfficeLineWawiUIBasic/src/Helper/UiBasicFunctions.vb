@@ -666,7 +666,7 @@ Public Class UiBasicFunctions
         Return False
     End Function
 
-    Public Shared Function ProtokollToUiProtokoll(man As Mandant, protokoll As Protokoll, programmId As UIEnum.SECURITY_APPS, importId As Integer, appendSource As Boolean) As belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic.UiProtokoll
+    Public Shared Function ProtokollToUiProtokoll(man As Mandant, protokoll As belnetor.OfficeLine.Shared.Protokoll, programmId As UIEnum.SECURITY_APPS, importId As Integer, appendSource As Boolean) As belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic.UiProtokoll
         Try
             Dim protokollTyp As UIEnum.UIProtokollTypen
             Dim uiProto As belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic.UiProtokoll
@@ -1052,16 +1052,16 @@ Public Class UiBasicFunctions
             Case UIEnum.SECURITY_APPS.SECURITY_APP_UI_ABSATZ
                 ' Each import program draws its number from its own counter name, always passing
                 ' 1.
-                id = BasicFunctions.GetBelnetorTan(man, "abaUIAbsatzplanung", 1)
+                id = Integration.BasicFunctions.GetBelnetorTan(man, "abaUIAbsatzplanung", 1)
 
             Case UIEnum.SECURITY_APPS.SECURITY_APP_UI_ADRESSEN
-                id = BasicFunctions.GetBelnetorTan(man, "abaUIAdressen", 1)
+                id = Integration.BasicFunctions.GetBelnetorTan(man, "abaUIAdressen", 1)
 
             Case UIEnum.SECURITY_APPS.SECURITY_APP_UI_BELEGE
-                id = BasicFunctions.GetBelnetorTan(man, "abaUIBelege", 1)
+                id = Integration.BasicFunctions.GetBelnetorTan(man, "abaUIBelege", 1)
 
             Case UIEnum.SECURITY_APPS.SECURITY_APP_UI_PALETTEN
-                id = BasicFunctions.GetBelnetorTan(man, "abaUIPaletten", 1)
+                id = Integration.BasicFunctions.GetBelnetorTan(man, "abaUIPaletten", 1)
 
             ' No number is drawn for this program, so the result stays 0. Callers must not treat 0
             ' as a real import number.

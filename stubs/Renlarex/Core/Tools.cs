@@ -103,6 +103,10 @@ namespace Renlarex.Core.Tools
         public static decimal ToDecimal(object value) => IsEmpty(value) ? 0m : Convert.ToDecimal(ToNumber(value), CultureInfo.InvariantCulture);
         public static double ToDouble(object value) => IsEmpty(value) ? 0d : Convert.ToDouble(ToNumber(value), CultureInfo.InvariantCulture);
         public static float ToSingle(object value) => (float)ToDouble(value);
+        /// <summary>With ignoreGlobalization a text is read with the invariant culture (as ToDecimal).</summary>
+        public static double ToDouble(object value, bool ignoreGlobalization) =>
+            ignoreGlobalization && value is string s ? (s.Trim().Length == 0 ? 0d : double.Parse(s.Trim(), NumberStyles.Any, CultureInfo.InvariantCulture)) : ToDouble(value);
+        public static float ToSingle(object value, bool ignoreGlobalization) => (float)ToDouble(value, ignoreGlobalization);
 
         public static DateTime ToDateTime(object value)
         {

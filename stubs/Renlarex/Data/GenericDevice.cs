@@ -84,6 +84,8 @@ namespace Renlarex.OfficeLine.Data
         public IDbConnection RealConnection => ConnectionAdoNet.RealConnection;
         public IDbTransaction RealTransaction => ConnectionAdoNet.RealTransaction;
         public GenericLookup Lookup => GenericConnection.Lookup;
+        /// <summary>The tables' columns, types and sizes (023).</summary>
+        public SchemaInfoProvider SchemaInfoProvider => new SchemaInfoProvider(GenericConnection);
         public int CurrentTransactionLevel => GenericConnection.TransactionLevel;
         public ConnectionSettings ConnectionSettings => GenericConnection.ConnectionSettings;
         private Renlarex.OfficeLine.Data.Entities.Main.MainEntities _entities;

@@ -71,6 +71,7 @@ namespace Renlarex.OfficeLine.Shared
             }
 
             public bool ContainsKey(string key) => _values.ContainsKey(key);
+            public void Add(string key, T value) => this[key] = value;
             void ITyped.Remove(string key) => _values.Remove(key);
         }
     }

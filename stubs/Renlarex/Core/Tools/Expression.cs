@@ -36,6 +36,31 @@ namespace Renlarex.Core.Tools
             return string.Join(";", parts.FindAll(p => p.Length > 0));
         }
 
+        /// <summary>The fields of one line split at <paramref name="separator"/>; a field enclosed in <paramref name="textSeparator"/>
+        /// keeps separators inside it and loses the enclosing characters (a doubled one stands for itself).</summary>
+        public static string[] Disassemble(string line, string separator, string textSeparator)
+        {
+            var fields = new System.Collections.Generic.List<string>();
+            var field = new System.Text.StringBuilder();
+            bool quoted = false;
+            line = line ?? string.Empty;
+            for (int i = 0; i < line.Length; i++)
+            {
+                if (!string.IsNullOrEmpty(textSeparator) && string.CompareOrdinal(line, i, textSeparator, 0, textSeparator.Length) == 0)
+                {
+                    if (quoted && string.CompareOrdinal(line, i + textSeparator.Length, textSeparator, 0, textSeparator.Length) == 0) { field.Append(textSeparator); i += 2 * textSeparator.Length - 1; }
+                    else { quoted = !quoted; i += textSeparator.Length - 1; }
+                }
+                else if (!quoted && !string.IsNullOrEmpty(separator) && string.CompareOrdinal(line, i, separator, 0, separator.Length) == 0)
+                {
+                    fields.Add(field.ToString()); field.Clear(); i += separator.Length - 1;
+                }
+                else field.Append(line[i]);
+            }
+            fields.Add(field.ToString());
+            return fields.ToArray();
+        }
+
         /// <summary>The number of parts of the text split at <paramref name="delimiter"/> (0 for an empty text).</summary>
         public static short Count(string expression, string delimiter = ";")
             => (short)(string.IsNullOrEmpty(expression) ? 0 : expression.Split(new[] { delimiter }, StringSplitOptions.None).Length);

@@ -16,7 +16,9 @@ namespace Renlarex.OfficeLine.Data
         Closed = 0,
         Open = 1,
         /// <summary>The ADO name of Open.</summary>
-        adStateOpen = Open
+        adStateOpen = Open,
+        /// <summary>The name 023 gives Open.</summary>
+        RSTATE_OPEN = Open
     }
 
     public interface IGenericRecordset : IGenericRecord, IDisposable
@@ -28,6 +30,8 @@ namespace Renlarex.OfficeLine.Data
         bool HasRows { get; }
         object this[string name] { get; set; }
         object this[int index] { get; }
+        /// <summary>Whether the record set has the column <paramref name="name"/>.</summary>
+        bool Contains(string name);
         void MoveFirst();
         void MoveNext();
         void MovePrevious();
