@@ -21,12 +21,12 @@ Public Class SqlUIBasic
         ' line breaks are added, so every fragment must start with a space, or tokens such as
         ' END and ELSE run together.
         sql.Append(" IF EXISTS(")
-        sql.AppendFormat(" SELECT 1 FROM obvetorUAIImportDefinition WHERE {0}", clause)
+        sql.AppendFormat(" SELECT 1 FROM abaUAIImportDefinition WHERE {0}", clause)
         ' AppendFormat reads braces as placeholders, so a literal fragment containing { or }
         ' would throw a FormatException.
         sql.AppendFormat(" )")
         sql.AppendFormat("     BEGIN")
-        sql.AppendFormat("         UPDATE obvetorUAIImportDefinition")
+        sql.AppendFormat("         UPDATE abaUAIImportDefinition")
         sql.AppendFormat("         SET")
         ' If HasColumnTitles is Boolean, CInt gives -1 for True and 0 for False, so the column
         ' holds -1, not 1. The same applies to Oem2Ansi and Utf8ToAnsi.
@@ -47,7 +47,7 @@ Public Class SqlUIBasic
         sql.AppendFormat("     END")
         sql.AppendFormat(" ELSE")
         sql.AppendFormat("     BEGIN")
-        sql.AppendFormat("         INSERT INTO obvetorUAIImportDefinition")
+        sql.AppendFormat("         INSERT INTO abaUAIImportDefinition")
         sql.AppendFormat("         (Mandant, ProgrammID, Importdefinition")
         sql.AppendFormat("         , Spaltentitel, Spaltentrennzeichen")
         sql.AppendFormat("         , Textbegrenzungszeichen, Dezimaltrennzeichen")
@@ -86,10 +86,10 @@ Public Class SqlUIBasic
         Dim clause As String = UIBasicDataProvider.GetImportDefinitionSpaltenClause(man, importDef.ProgrammId, importDef.DefinitionName, importDefSpalte.Index)
         Dim sql As New System.Text.StringBuilder()
         sql.Append(" IF EXISTS(")
-        sql.AppendFormat(" SELECT 1 FROM obvetorUAIImportDefinitionSpalten WHERE {0}", clause)
+        sql.AppendFormat(" SELECT 1 FROM abaUAIImportDefinitionSpalten WHERE {0}", clause)
         sql.AppendFormat(" )")
         sql.AppendFormat("     BEGIN")
-        sql.AppendFormat("         UPDATE obvetorUAIImportDefinitionSpalten")
+        sql.AppendFormat("         UPDATE abaUAIImportDefinitionSpalten")
         sql.AppendFormat("         SET")
         sql.AppendFormat("             Fieldname = {0}", SqlStrings.ToSqlString(importDefSpalte.Name))
         sql.AppendFormat("             , Bezeichnung = {0}", SqlStrings.ToSqlString(importDefSpalte.Description))
@@ -103,7 +103,7 @@ Public Class SqlUIBasic
         sql.AppendFormat("     END")
         sql.AppendFormat(" ELSE")
         sql.AppendFormat("     BEGIN")
-        sql.AppendFormat("         INSERT INTO obvetorUAIImportDefinitionSpalten")
+        sql.AppendFormat("         INSERT INTO abaUAIImportDefinitionSpalten")
         sql.AppendFormat("         (Mandant, ProgrammID, Importdefinition, Spalte")
         sql.AppendFormat("         , Fieldname")
         sql.AppendFormat("         , Bezeichnung")
@@ -133,14 +133,14 @@ Public Class SqlUIBasic
 #Region "Command: DeleteColumns"
     ''' <summary>
     ''' No column index is passed to the clause, so this removes every column row of the
-    ''' definition. The definition row itself stays in obvetorUAIImportDefinition.
+    ''' definition. The definition row itself stays in abaUAIImportDefinition.
     ''' </summary>
     Friend Shared Function DeleteColumns(ByVal man As Mandant, ByVal importDef As UiImportDefinition) As IGenericCommand
 
         Dim clause As String = UIBasicDataProvider.GetImportDefinitionSpaltenClause(man, importDef.ProgrammId, importDef.DefinitionName)
         Dim sql As New System.Text.StringBuilder()
 
-        sql.AppendFormat("DELETE FROM obvetorUAIImportDefinitionSpalten WHERE {0}", clause)
+        sql.AppendFormat("DELETE FROM abaUAIImportDefinitionSpalten WHERE {0}", clause)
 
         Return CType(man.MainDevice, GenericDevice).GenericConnection.CreateSqlStringCommand(sql.ToString, True)
     End Function
