@@ -25,6 +25,34 @@ Public Module TestDatabase
         Return file
     End Function
 
+    Private ReadOnly UiTemplate As New Lazy(Of String)(
+        Function()
+            Dim file = Path.Combine(Path.GetTempPath(), "vui-template-" & Guid.NewGuid().ToString("N") & ".db")
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser)
+            HostSession.Seed(file, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "vui-seed.sql")})
+            Return file
+        End Function)
+
+    ''' <summary>A company with the import definition ART of data\vui-seed.sql and its staging table.</summary>
+    Public Function NewUiFile() As String
+        Dim file = Path.Combine(Path.GetTempPath(), "vui-" & Guid.NewGuid().ToString("N") & ".db")
+        IO.File.Copy(UiTemplate.Value, file)
+        Return file
+    End Function
+
+    ''' <summary>The host runner on the file; what it printed, then "exit=" and its exit code.</summary>
+    Public Function Runner(file As String, ParamArray args As String()) As String
+        Dim out As New StringWriter, old = Console.Out, code As Integer
+        Console.SetOut(out)
+        Try
+            code = RenlarexHost.Program.Main({"--db", file}.Concat(args).ToArray())
+        Finally
+            Console.SetOut(old)
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+        End Try
+        Return out.ToString() & "exit=" & code
+    End Function
+
     Public Function Open(Optional file As String = Nothing) As Mandant
         Return HostSession.Open(If(file, NewFile()), 1, Nothing, HostSession.DefaultUser)
     End Function
