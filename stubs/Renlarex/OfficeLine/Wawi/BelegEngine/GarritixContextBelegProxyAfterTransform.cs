@@ -6,20 +6,17 @@ using Renlarex.Core.Data;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
-    public class GarritixContextBelegProxyAfterTransform : GarritixContextEngine2
+    // 184 and 067 both handle BelegAfterTransform, casting to this context and to GarritixContextBelegTransform
+    public class GarritixContextBelegProxyAfterTransform : GarritixContextBelegTransform
     {
         public GarritixContextBelegProxyAfterTransform(Beleg zielbeleg, int quellbelegHandle, Beleg quellbeleg)
-            : base(zielbeleg.Mandant, zielbeleg.Erfassungsart == Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.VK ? GarritixDefinitionManager.GarritixListId.BelegProxy_PostTransformVK : GarritixDefinitionManager.GarritixListId.BelegProxy_PostTransformEK)
+            : base(zielbeleg.Mandant, zielbeleg.Erfassungsart == Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.VK ? GarritixDefinitionManager.GarritixListId.BelegProxy_PostTransformVK : GarritixDefinitionManager.GarritixListId.BelegProxy_PostTransformEK, zielbeleg, quellbelegHandle)
         {
-            Beleg = zielbeleg;
-            QuellbelegHandle = quellbelegHandle;
             Quellbeleg = quellbeleg;
         }
 
-        public Beleg Beleg { get; }
         /// <summary>The document the target was made from (the source document).</summary>
         public Beleg UrsprungBeleg => Quellbeleg;
-        public int QuellbelegHandle { get; }
         public int UrsprungBelegHandle => QuellbelegHandle;
         public Beleg Quellbeleg { get; }
     }

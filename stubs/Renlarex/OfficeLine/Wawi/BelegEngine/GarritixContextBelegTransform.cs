@@ -6,7 +6,7 @@ using Renlarex.Core.Data;
 
 namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
-    public class GarritixContextBelegTransform : GarritixContextEngine
+    public class GarritixContextBelegTransform : GarritixContextEngine2
     {
         public GarritixContextBelegTransform(Mandant mandant, GarritixDefinitionManager.GarritixListId listId, Beleg beleg, int quellbelegHandle) : base(mandant, listId)
         {
