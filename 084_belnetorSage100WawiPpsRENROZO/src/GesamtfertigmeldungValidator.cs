@@ -90,7 +90,7 @@ public class GesamtfertigmeldungValidator
                 if (!bestaende.ContainsKey(key))
                 {
                     // Bestand ermitteln
-                    bestand = LagerbestandData.GetVersandeinheitenBestand(_mandant, rmld.ArtikelItem(_mandant), rmld.AuspraegungsHandle, new[] { lagerplatz.PlatzHandle });
+                    bestand = LagerbestandData.GetVersandeinheitenBestand(_mandant, rmld.ArtikelItem(_mandant), rmld.AuspraegungsHandle, new[] { lagerplatz.PlatzHandle }, null, false);
 
                     // Wenn der Bestand nicht verfügbar ist, wird eine 0er Position generiert
                     if (bestand == null || bestand.Count == 0)

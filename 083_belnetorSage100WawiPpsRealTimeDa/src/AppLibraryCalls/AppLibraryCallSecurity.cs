@@ -48,7 +48,7 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.AppLibraryCalls
             try
             {
                 var state = new ApplicationStateInfo();
-                Security.LicenseEdit(mandant, (short)48, "Produktion Erweiterungen", (short)5, forCurrentUser: true, forCurrentComputer: true, state);
+                Security.LicenseEdit(mandant, (short)48, "Produktion Erweiterungen", (short)5, true, true, state);
                 // Any entry in the state means the licence call reported problems. Their
                 // descriptions are joined one per line for the log.
                 if (state.Count > 0)
@@ -72,7 +72,7 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.AppLibraryCalls
             {
                 var state = new ApplicationStateInfo();
                 // Only the licence is checked, for the current user on any computer.
-                Security.LicValid(mandant, (short)48, "Produktion Erweiterungen", (short)5, checkOnlyLicense: true, forCurrentUser: true, forCurrentComputer: false, state);
+                Security.LicValid(mandant, (short)48, "Produktion Erweiterungen", (short)5, true, true, false, state);
                 if (state.Count > 0)
                 {
                     // "_Canceled" in the macro variables tells the calling macro that the licence

@@ -6,7 +6,6 @@ using Renlarex.OfficeLine.Data.DataCollection;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using System.Collections.Generic;
-using belnetor.Sage100.Wawi.Pps.BusinessLogic.Components;
 using belnetor.Sage100.Integration.Logging;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;

@@ -9,6 +9,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using Renlarex.OfficeLine.Shared;
+using belnetor.Shared.FromSage;
 
 namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
 {

@@ -51,6 +51,8 @@ namespace belnetor.Shared.FromSage
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
         BasisMenge = Basismenge,
-        UZ = Lagermenge
+        UZ = Lagermenge,
+        // name of the production completion check (084): a feedback's quantity, entered in the stock unit
+        InMengeneinheit = Lagermenge
     }
 }

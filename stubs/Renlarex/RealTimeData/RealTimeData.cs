@@ -81,6 +81,12 @@ namespace Renlarex.Shared.RealTimeData.Common
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
         public NamedParameter FromName(string name) => TryGetItem(name);
 
+        /// <summary>A data container handed back to the AppDesigner (083's proposals): one parameter named by the container's
+        /// type, its own properties as text (Name=Value;…).</summary>
+        public void Add(Renlarex.Core.Data.DataContainer container) =>
+            Add(new NamedParameter(container.GetType().Name, string.Join(";", container.GetType().GetProperties(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.DeclaredOnly)
+                .Select(p => p.Name + "=" + NamedParameter.ToText(p.GetValue(container))))));
+
         public void SetParameter(string name, object value)
         {
             var p = TryGetItem(name);

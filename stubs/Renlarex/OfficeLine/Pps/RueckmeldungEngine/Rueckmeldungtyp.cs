@@ -11,3 +11,14 @@ namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine
         Fertigmeldung = 6
     }
 }
+
+namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine
+{
+    // Stand-in for the host type Renlarex.OfficeLine.Pps.RueckmeldungEngine.RueckmeldungTyp (kept in this file: its name
+    // differs from Rueckmeldungtyp only in case): the feedback types as the numbers compared with Rueckmeldung.RueckmeldungTyp
+    // (a short); 039 selects the feedback that puts the finished article into stock.
+    public static class RueckmeldungTyp
+    {
+        public const short EinLagern = (short)Rueckmeldungtyp.Fertigmeldung;
+    }
+}

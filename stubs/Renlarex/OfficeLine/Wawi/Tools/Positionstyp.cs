@@ -54,6 +54,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // name of the pallet code (095): the header line of a bill of materials
         Stuecklistenheader = Stkl,
         // name of the availability (101)
-        ArtikelOhneBestand = Artikel
+        ArtikelOhneBestand = Artikel,
+        // name of the external manufacturing with pallets (039): the article positions of the delivery
+        ArtikelOhneReferenz = Artikel
     }
 }
