@@ -12,6 +12,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Einkauf = EkBedarf,
         Fertigung = FertigungsauftragPosition,
         Bestellposition = 4,
+        // names of 074 (MdeBuildAbf: causes of purchase positions)
+        Freibedarf = EkBedarf,
+        Fertigungsbedarf = FertigungsauftragPosition,
         // names of the availability (101): a sales line (Beleg, Position, Fertigungsauftrag: the line a production order
         // covers), the material line of a production order, no document (stock reorder)
         Beleg = Kundenauftragposition,

@@ -28,6 +28,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
+            // the key order of the host's GetItem: purchase (Mandant, VorID), sales (VorID, Mandant) (074)
+            EKVorgaenge = new EntityTable<EKVorgaengeItem>(device, "KHKEKVorgaenge", "Mandant", "VorID");
+            VKVorgaenge = new EntityTable<VKVorgaengeItem>(device, "KHKVKVorgaenge", "VorID", "Mandant");
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Stapelkennung", "Stapeltyp", "Mandant");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "ID", "Mandant");
             Mandanten = new EntityTable<MandantenItem>(device, "ELBELORMandanten", "Mandant", "Eigenschaft", "Jahr", "PartnerId");
@@ -43,6 +46,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
             PpsFaBelegeAGPositionen = new EntityTable<PpsFaBelegeAGPositionenItem>(device, "ELBELORPpsFaBelegeAGPositionen", "BelAGPosID", "Mandant");
             PpsArbeitsgaenge = new EntityTable<PpsArbeitsgaengeItem>(device, "ELBELORPpsArbeitsgaenge", "Arbeitsgangnummer", "Mandant");
+            PpsArbeitsplaetze = new EntityTable<PpsArbeitsplaetzeItem>(device, "ELBELORPpsArbeitsplaetze", "Arbeitsplatznummer", "Mandant");
             PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
             Chargen = new PpsRessourcenTable<ChargenItem, ChargenSet>(device, "ELBELORChargen", "Mandant", "Artikel", "AuspraegungID", "Charge");
             PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
@@ -85,6 +89,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<KontokorrentItem> Kontokorrent { get; }
         public EntityTable<AdressenItem> Adressen { get; }
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
+        public EntityTable<EKVorgaengeItem> EKVorgaenge { get; }
+        public EntityTable<VKVorgaengeItem> VKVorgaenge { get; }
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public EntityTable<MandantenItem> Mandanten { get; }
@@ -95,6 +101,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<PpsFaBelegePositionenItem> PpsFaBelegePositionen { get; }
         public EntityTable<PpsFaBelegeAGPositionenItem> PpsFaBelegeAGPositionen { get; }
         public EntityTable<PpsArbeitsgaengeItem> PpsArbeitsgaenge { get; }
+        public EntityTable<PpsArbeitsplaetzeItem> PpsArbeitsplaetze { get; }
         public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
