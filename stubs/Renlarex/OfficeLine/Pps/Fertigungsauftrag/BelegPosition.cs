@@ -38,7 +38,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             Dimensionstext = r.GetString("Dimensionstext");
             RessourceNummerAG = r.GetString("RessourceNummerAg");
             BelegHandleNachfolgerIntern = r.GetInt32("BelIDNachfolger");
+            Bedarfstermin = r.GetDateTime("Bedarfstermin");
         }
+
+        /// <summary>The date the material of the position is needed (101).</summary>
+        public DateTime Bedarfstermin { get; set; }
 
         /// <summary>The work place of an operation position (AG).</summary>
         public string RessourceNummerAG { get; set; } = string.Empty;
