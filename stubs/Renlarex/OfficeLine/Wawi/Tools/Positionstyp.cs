@@ -55,6 +55,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Stuecklistenheader = Stkl,
         // name of the availability (101)
         ArtikelOhneBestand = Artikel,
+        // name of the external manufacturing with pallets (039): the article positions of the delivery
+        ArtikelOhneReferenz = Artikel,
         // names of the conditions' RealTimeData (069): bill-of-materials and variant articles
         Stücklistenartikel = Stkl,
         Variantenartikel = Artikel
