@@ -120,7 +120,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung
 		/// <summary>
 		/// Keeps a given id; 0 is replaced by a random id from 1 to 998.
 		/// </summary>
-		public static int GetConnId(int connId)
+		public static int GetConnId(int connId = 0)
         {
             Random rnd = new Random();
             if (connId == 0)

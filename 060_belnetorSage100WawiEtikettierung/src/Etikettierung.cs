@@ -82,6 +82,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung
             public const int FreieChargeneingabe        = 250200314;
         }
 
+        // the names the label menu (063) reads these general properties under
+        public const int kundeVkPreisUebernehmen = Allgemein.KundeVKPreis;
+        public const int freieChargeSeriennummerEingabe = Allgemein.FreieChargeneingabe;
+        public const int direktdruckEtikett = Allgemein.EtikettendruckSofort;
+
         public struct Einkauf
         {
             public const int EtikettenOhneNachfrage     = 250200309;
@@ -163,7 +168,24 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         BelegerfassungRealtime = 16,
         LieferscheinRealtime = 17,
         WerkstattCafe = 18,
-        Backgrund = 19
+        Backgrund = 19,
+        // names of the label screens (063): goods receipt / issue documents, the label menu (single labels, selection),
+        // production orders and their positions, addresses and address documents, the workshop stock labels, the document
+        // entry of a sales (direct) or other document
+        Wareneingang = EkBeleg,
+        WareneingangEtikettCommon = EkBeleg,
+        Warenausgang = VkBeleg,
+        Menue = Menu,
+        SingleModus = Menu,
+        Select = Menu,
+        FertAuftrag = FaBeleg,
+        FertigungsauftragEtikett = FaBeleg,
+        FertAufPos = FaBelegPos,
+        AdrStamm = Adresse,
+        AdrBeleg = AdresseBelege,
+        Werkstatt = WerkstattCafe,
+        LieferscheineDirekt = LieferscheinRealtime,
+        Lieferscheine = BelegerfassungRealtime
     }
 
     public enum EtikettTypen
@@ -179,7 +201,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         Arbeitsplatz = 304,
         Arbeitsgang = 305,
         Mitarbeiter = 306,
-        Anlagen = 307
+        Anlagen = 307,
+        // names of the label screens (063): the article labels of the menu, goods receipt and delivery note
+        Standard = Artikel,
+        WareneingangEtikett = Artikel,
+        LieferscheinArtikelblatt = Artikel
     }
 
     /// <summary>
@@ -189,7 +215,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung
     {
         Keine = 0,
         Charge = 1,
-        Seriennummer = 2
+        Seriennummer = 2,
+        // names of the label screens (063)
+        None = Keine,
+        Chargen = Charge,
+        SerialNumbers = Seriennummer
     }
 
     /// <summary>
@@ -198,7 +228,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung
     public enum ReportPrinterDefinition
     {
         Benutzerbezogen = 1,
-        Artikelstamm = 2
+        Artikelstamm = 2,
+        // name of the label screens (063)
+        Benutzer = Benutzerbezogen
     }
 
     public enum MdeCreateEtikettMode: Int16
@@ -244,7 +276,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         /// <summary>
         /// 3 is the sum of Grundartikel (1) and Varianten (2).
         /// </summary>
-        GrundartikelVarianten = 3
+        GrundartikelVarianten = 3,
+        // names of the label screens (063): article, variant, both
+        Artikel = Grundartikel,
+        Auspraegung = Varianten,
+        Beide = GrundartikelVarianten
     }
 
     /// <summary>
@@ -254,6 +290,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung
     {
         Fertigartikel = 1,
         FertigartikelUndRessourcen = 2,
-        BelegerfassungProduktionsberestellung = 3
+        BelegerfassungProduktionsberestellung = 3,
+        // the mode the production-order labels (063) test: only waste articles
+        NurAbfallartikel = 4
     }
 }

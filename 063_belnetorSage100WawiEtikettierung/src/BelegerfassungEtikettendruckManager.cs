@@ -99,7 +99,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                 BelegerfassungEtikettendruckItem item = GetTemplate(username, connID, druckjobID);
                 // Lines are read on the mandant's main connection inside its current transaction,
                 // so uncommitted changes in that transaction are visible here.
-                List<Entities.DruckArtikelItem> druckEtikettenList = EtikettenDruckData.GetEtikettenList(MandantExtensions.RealConnection(_mandant.MainDevice), MandantExtensions.RealTransaction(_mandant.MainDevice), connID, druckjobID, _mandant.Id);
+                List<Entities.DruckArtikelItem> druckEtikettenList = EtikettenDruckData.GetEtikettenList(GenericDeviceDapper.RealConnection(_mandant.MainDevice), GenericDeviceDapper.RealTransaction(_mandant.MainDevice), connID, druckjobID, _mandant.Id);
                 // Set positions
                 foreach (Entities.DruckArtikelItem etikett in druckEtikettenList)
                 {
@@ -158,7 +158,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
         {
 
             // zunächt wird alles geholt, was geholt werden muss - so ist die API später flexibel
-            List<Entities.DruckArtikelItem> druckEtikettenList = EtikettenDruckData.GetEtikettenList(MandantExtensions.RealConnection(_mandant.MainDevice), MandantExtensions.RealTransaction(_mandant.MainDevice), item.ConnId, item.DruckjobId, _mandant.Id);
+            List<Entities.DruckArtikelItem> druckEtikettenList = EtikettenDruckData.GetEtikettenList(GenericDeviceDapper.RealConnection(_mandant.MainDevice), GenericDeviceDapper.RealTransaction(_mandant.MainDevice), item.ConnId, item.DruckjobId, _mandant.Id);
             foreach (Entities.DruckArtikelItem etikett in druckEtikettenList)
             {
                 // Each stored line takes the count from the position with the same DruckjobSubId.
@@ -168,7 +168,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
             }
             // The update runs once for the whole reloaded list, so counts change only for lines
             // that exist in the database now, not for positions added on the client.
-            EtikettenDruckData.Update(MandantExtensions.RealConnection(_mandant.MainDevice), MandantExtensions.RealTransaction(_mandant.MainDevice), item.ConnId, _mandant.Id, druckEtikettenList);
+            EtikettenDruckData.Update(GenericDeviceDapper.RealConnection(_mandant.MainDevice), GenericDeviceDapper.RealTransaction(_mandant.MainDevice), item.ConnId, _mandant.Id, druckEtikettenList);
             return (item);
         }
         public BelegerfassungEtikettendruckItem GetItemConfigGrouped(BelegerfassungEtikettendruckItem item)
@@ -234,7 +234,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                     else // Druck nach Stammdaten
                     {
                         List<int> anzBerichtDrucker = new List<int>();
-                        List<Entities.DruckArtikelItem> druckEtikettenList = EtikettenDruckData.GetEtikettenList(MandantExtensions.RealConnection(_mandant.MainDevice), MandantExtensions.RealTransaction(_mandant.MainDevice), connId, druckjobId, _mandant.Id);
+                        List<Entities.DruckArtikelItem> druckEtikettenList = EtikettenDruckData.GetEtikettenList(GenericDeviceDapper.RealConnection(_mandant.MainDevice), GenericDeviceDapper.RealTransaction(_mandant.MainDevice), connId, druckjobId, _mandant.Id);
                         // Report and printer pairs are reduced to a combined hash and counted as
                         // distinct values. Two different pairs can collide to one value, and the
                         // job then prints as a whole with the passed report and printer.

@@ -8,6 +8,7 @@ using belnetor.Sage100.Wawi.Etikettierung.Data;
 using belnetor.Sage100.Wawi.Etikettierung.Entities;
 using belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataContainers;
 using belnetor.Shared.Data;
+using ArtikelItem = Renlarex.OfficeLine.Data.Entities.Main.ArtikelItem;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
@@ -51,7 +52,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
             _errors = new ApplicationStateInfo();
             // Changing the printer definition of the client only takes effect in managers created
             // after the change.
-            _reportPrinterDefinition = Helper.MandantPropertyHelper.GetReportPrinterDefinition(mandant);
+            _reportPrinterDefinition = belnetor.Sage100.Wawi.Etikettierung.Helper.MandantPropertyHelper.GetReportPrinterDefinition(mandant);
         }
 
         #endregion

@@ -74,13 +74,13 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
                 if (!string.IsNullOrWhiteSpace(eanNummer.ToString())) {
                     // chekecn ob die eannummer vorhanden ist
                     #region
-                    eancomplete = belnetor.Sage100.Integration.EANFunctions.GetNextFreeEAN(this.Mandant);
+                    eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.GetNextFreeEAN(this.Mandant);
 
                     // When the next free EAN equals the one passed in, the last character is
                     // replaced by "1" and the EAN is rebuilt through EANCreateComplete.
                     if (eancomplete == eanNummer) {
                         eancomplete = eancomplete.Left(eancomplete.Length - 1) + 1.ToString();
-                        eancomplete = belnetor.Sage100.Integration.EANFunctions.EANCreateComplete(eancomplete);
+                        eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.EANCreateComplete(eancomplete);
                     }
 
                     var dovereinmal = true;
@@ -94,17 +94,17 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
                         dovereinmal = this.Mandant.MainDevice.GenericConnection.Lookup.RowExists("EANNummer", "abaArtikelEAN WITH(READUNCOMMITTED)", where);
                         if (dovereinmal) {
                             eancomplete = eancomplete.Left(eancomplete.Length - 1) + 1.ToString();
-                            eancomplete = belnetor.Sage100.Integration.EANFunctions.EANCreateComplete(eancomplete);
+                            eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.EANCreateComplete(eancomplete);
                         }
                     }
                     #endregion
                 } else {
-                    eancomplete = belnetor.Sage100.Integration.EANFunctions.GetNextFreeEAN(this.Mandant);
+                    eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.GetNextFreeEAN(this.Mandant);
                 }
 
                 // Checks whether the number range is used up; if so, no EAN is assigned and the
                 // caller gets a dialog text.
-                if (belnetor.Sage100.Integration.EANFunctions.EANNummernkreisIsFull(eancomplete)) {
+                if (belnetor.Sage100.Wawi.Etikettierung.EANFunctions.EANNummernkreisIsFull(eancomplete)) {
                     eanNummernkreisIsFull = true;
                     eancomplete = string.Empty;
                     canceled = true;

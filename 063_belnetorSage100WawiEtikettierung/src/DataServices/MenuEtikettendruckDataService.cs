@@ -376,7 +376,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataServices
         /// </summary>
         private static void FillDtoMenuEtikettendruckChargen(DataContainer dto, MenuEtikettendruckChargenSerienNrItem bo)
         {
-           if (bo.ChargeSerienNrModus != (short)ChargeSerienNrModus.Charge)
+           if (bo.ChargeSerienNrModus != (short)ChargeSerienNrModes.Charge)
             {
                 return;
             }
@@ -404,7 +404,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataServices
         {
             // Fills a serial-number row, skipping items that are not in serial mode in the same
             // way. These containers keep their default state, unlike batch rows.
-            if (bo.ChargeSerienNrModus != (short)ChargeSerienNrModus.Seriennr)
+            if (bo.ChargeSerienNrModus != (short)ChargeSerienNrModes.Seriennr)
             {
                 return;
             }

@@ -205,7 +205,7 @@ namespace Renlarex.OfficeLine.Engine
         public void SetPreference(string key, object value) => _preferences[key] = value;
 
         /// <summary>A stored preference of the user (USysUserPreferences: application, section, form, name); defaultValue when none.</summary>
-        public string GetPreference(string application, string section, string form, string name, string defaultValue)
+        public string GetPreference(string application, string section, string form, string name, string defaultValue = null)
         {
             var v = Mandant.MainDevice.Lookup.GetValue("Wert", "USysUserPreferences", PreferenceWhere(application, section, form, name));
             return v == null || v is DBNull ? defaultValue : Convert.ToString(v, CultureInfo.InvariantCulture);

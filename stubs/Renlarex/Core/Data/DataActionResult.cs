@@ -16,6 +16,9 @@ namespace Renlarex.Core.Data
         /// <summary>The record was changed by someone else: the current state goes back with the result.</summary>
         public static DataActionResult<T> Concurrency<T>(T data) => new DataActionResult<T> { Status = DataActionResultStatus.Concurrency, Data = data };
 
+        /// <summary>The record was not found (063).</summary>
+        public static DataActionResult<T> NotFound<T>() => DataActionResult<T>.NotFound();
+
         public static DataActionResult<T> ServerError<T>(System.Exception ex)
         {
             var r = new DataActionResult<T> { Status = DataActionResultStatus.Error };

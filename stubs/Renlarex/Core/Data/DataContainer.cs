@@ -56,6 +56,13 @@ namespace Renlarex.Core.Data
         public void SetRepresentationInformation(Renlarex.Shared.SData.Syndication.RepresentationInformation info) => _representation = info;
         public bool TryGetValue(string name, out object value) => _fields.TryGetValue(name, out value);
         public void Fill(string name, object value) => _fields[name] = value;
+        // the typed fill and the child fill of the labels' RealTimeData (063)
+        public void Fill<T>(string name, object value) => _fields[name] = value == null || value is T ? value
+            : typeof(T) == typeof(string) ? Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
+            : Convert.ChangeType(value, Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T), System.Globalization.CultureInfo.InvariantCulture);
+        public void FillChild(string name, DataContainerSet child) => _children[name] = child;
+        /// <summary>The container as read: an added or changed container becomes an existing one.</summary>
+        public void AcceptChanges() { if (State == DataContainerState.New || State == DataContainerState.Update) State = DataContainerState.Existing; }
 
         public bool ContainsChild(string name) => _children.ContainsKey(name);
         public IEnumerable<KeyValuePair<string, object>> ChildEntries => _children;

@@ -5,6 +5,9 @@ namespace Renlarex.Core.Data
 {
     public class DataContainerSet : List<DataContainer>
     {
+        // the labels' RealTimeData (063): a container added to the set, the set taken as read
+        public void Fill(DataContainer container) => Add(container);
+        public void AcceptChanges() => ForEach(c => c.AcceptChanges());
     }
 
     /// <summary>A child table of typed containers.</summary>

@@ -9,6 +9,8 @@ namespace Renlarex.Core.Data
         Update,
         Delete,
         ReadOnly,
-        Deleted = Delete
+        Deleted = Delete,
+        // name of the labels' RealTimeData (063): a container to be added
+        Added = New
     }
 }

@@ -28,6 +28,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short DezimalstellenPreis { get; set; } = 2;
         // 060 (labels)
         public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
+        // 063 (labels): the article's variant definition
+        public string Variante { get; set; }
+        public string VarianteValue => Variante ?? string.Empty;
         public string Langtext { get; set; }
         public string Dimensionstext { get; set; }
         public string DimensionstextValue => Dimensionstext ?? string.Empty;

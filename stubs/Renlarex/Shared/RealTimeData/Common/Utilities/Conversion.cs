@@ -20,7 +20,7 @@ namespace Renlarex.Shared.RealTimeData.Common.Utilities
         public static DateTime? ToNullableDateTime<T>(this T value) => ConversionHelper.IsNullValue(value) || value is string s && s.Trim().Length == 0 ? (DateTime?)null : ConversionHelper.ToDateTime(value);
         // the form of the RENROZO batches (086), with the culture flag of ToString
         public static DateTime? ToNullableDateTime<T>(this T value, bool useCurrentCulture) => ToNullableDateTime(value);
-        // the forms of 053 with the culture flag (the stand-in reads either culture)
+        // the forms of 053 and the label screens (063) with the culture flag (the stand-in reads either culture)
         public static decimal ToDecimal<T>(this T value, bool useCurrentCulture) => ConversionHelper.ToDecimal(value);
         public static DateTime ToDateTime<T>(this T value, bool useCurrentCulture) => ConversionHelper.ToDateTime(value);
         public static string ToString(object value) => ConversionHelper.ToString(value);
