@@ -219,7 +219,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         // names of the label screens (063)
         None = Keine,
         Chargen = Charge,
-        SerialNumbers = Seriennummer
+        SerialNumbers = Seriennummer,
+        Seriennr = Seriennummer
     }
 
     /// <summary>

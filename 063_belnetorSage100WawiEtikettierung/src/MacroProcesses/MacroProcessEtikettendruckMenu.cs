@@ -10,6 +10,7 @@ using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
 using System;
 using System.Linq;
+using ArtikelData = belnetor.Sage100.Wawi.Etikettierung.Data.ArtikelData;
 
 namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacroProcesses
 {

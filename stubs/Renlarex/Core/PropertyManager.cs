@@ -28,6 +28,10 @@ namespace Renlarex.Core.Tools
         }
 
         public object GetValue(int id, bool allUsers) => GetValue(id);
+        // the labels' RealTimeData (063) passes the id as a long
+        public object GetValue(long id) => GetValue((int)id);
+        /// <summary>Drops the cached settings of the binding; the stand-in caches none (every read goes to the database).</summary>
+        public void Reset(Renlarex.OfficeLine.Engine.StatusBinding binding) { }
         public object GetValue(int id, object defaultValue) => GetValue(id) ?? defaultValue;
         public object GetValue(int id, bool allUsers, bool noCache) => GetValue(id);
 

@@ -13,6 +13,9 @@ namespace Renlarex.Core.Data
     /// <summary>A child table of typed containers.</summary>
     public class DataContainerSet<T> : List<T> where T : DataContainer
     {
+        /// <summary>Removes the containers that match (063).</summary>
+        public int Remove(System.Predicate<T> match) => RemoveAll(match);
+
         /// <summary>The same containers as an untyped set (069 stores its typed child set as one).</summary>
         public static implicit operator DataContainerSet(DataContainerSet<T> set)
         {

@@ -29,6 +29,8 @@ namespace Renlarex.Core.Tools
         public const int IdPpsTeilfertigmeldungKostenberechnungsArt = 59016;
         public const int IdPpsRueckmeldungenRuestzeiten = 59017;
 
+        /// <summary>The company's name (property 1, as the host runner writes it).</summary>
+        public string MandantBezeichnung => ConversionHelper.ToString(_manager.GetValue(1));
         public short AuftragsbearbeitungSequentielleSpeicherung { get => Get(IdAuftragsbearbeitungSequentielleSpeicherung, 0); set => _set[IdAuftragsbearbeitungSequentielleSpeicherung] = value; }
         public short LagerwirtschaftAuslagerungsmethode { get => Get(IdLagerwirtschaftAuslagerungsmethode, 10); set => _set[IdLagerwirtschaftAuslagerungsmethode] = value; }
         public short LagerwirtschaftEinlagerungsmethode { get => Get(IdLagerwirtschaftEinlagerungsmethode, 10); set => _set[IdLagerwirtschaftEinlagerungsmethode] = value; }

@@ -12,5 +12,8 @@ namespace Renlarex.OfficeLine.Data
 
         public ClauseParameter() { }
         public ClauseParameter(string fieldName, object value) { FieldName = fieldName; Value = value; }
+        // the forms of the labels' RealTimeData (063): a comparison, a range (Between)
+        public ClauseParameter(string fieldName, object value, ClauseParameterComparisonType comparisonType) : this(fieldName, value) { ComparisonType = comparisonType; }
+        public ClauseParameter(string fieldName, object value, object value2, ClauseParameterComparisonType comparisonType) : this(fieldName, value, comparisonType) { Value2 = value2; }
     }
 }

@@ -71,5 +71,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         BestellungAuftragsbezogenNeu = Einkauf,
         // name of the conditions' RealTimeData (069): a customer invoice is a sales capture
         LiteraDebitorenRechnung = Verkauf,
+        // name of the labels' RealTimeData (063): a sales document
+        VK_Beleg = Verkauf,
     }
 }
