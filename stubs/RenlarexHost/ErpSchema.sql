@@ -392,6 +392,8 @@ CREATE TABLE ELBELORGruppen (
 )
 GO
 CREATE TABLE dalnoViaFreigabeStatusTracking (
+    -- read in insert order by 109 ChargeData (latest tracking row of a batch; 090 table import)
+    RecordId int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Mandant smallint NULL,
     Artikelnummer varchar(255) NULL,
     AuspraegungId int NULL,
