@@ -18,7 +18,7 @@ namespace RenrozoPaletten.Tests
             var file = Path.Combine(Path.GetTempPath(), "pal-template-" + Guid.NewGuid().ToString("N") + ".db");
             Failed = HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             var dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(file, new[] { "rnz-userfields.sql", "rnz-seed.sql", "pal-userfields.sql", "pal-seed.sql", "eti-userfields.sql" }.Select(f => Path.Combine(dir, f)));
+            HostSession.Seed(file, new[] { "rnz-userfields.sql", "rnz-seed.sql", "pal-userfields.sql", "pal-seed.sql", "eti-userfields.sql", "rtd-seed.sql" }.Select(f => Path.Combine(dir, f)));
             return file;
         });
 
@@ -33,5 +33,15 @@ namespace RenrozoPaletten.Tests
         }
 
         public static Mandant Open(string file = null) => HostSession.Open(file ?? NewFile(), 1, null, HostSession.DefaultUser);
+
+        /// <summary>The host runner's own start on the file with plug-in DLLs of the test's output folder.</summary>
+        public static int Run(string file, string[] plugins, params string[] command)
+        {
+            var args = new List<string> { "--db", file };
+            foreach (var p in plugins) { args.Add("--plugin"); args.Add(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, p)); }
+            args.AddRange(command);
+            try { return RenlarexHost.Program.Main(args.ToArray()); }
+            finally { Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear(); }
+        }
     }
 }

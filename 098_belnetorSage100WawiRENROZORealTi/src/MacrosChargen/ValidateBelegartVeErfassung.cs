@@ -16,7 +16,6 @@ using Renlarex.OfficeLine.DataAccess.Scripts;
 using belnetor.Sage100.Wawi.RENROZO.Helper;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Helpers;
-using belnetor.Sage100.Wawi.RENROZO.Paletten.LACPaletteDAL;
 
 namespace belnetor.Sage100.Wawi.RENROZO.RealTimeData.MacrosChargen
 {

@@ -69,6 +69,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
+        /// <summary>The values of a multi-value parameter (e.g. the selected rows of a list, $Me($IndexSelected).Field), each in Value.</summary>
+        public System.Collections.Generic.List<NamedParameter> ValueList { get; set; } = new System.Collections.Generic.List<NamedParameter>();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;

@@ -14,6 +14,8 @@ namespace Renlarex.Core.Data
     {
         Info = 0,
         Warning = 1,
-        Error = 2
+        Error = 2,
+        // name of the RENROZO macros (098)
+        Information = Info
     }
 }

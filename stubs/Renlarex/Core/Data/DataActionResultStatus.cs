@@ -4,6 +4,9 @@ namespace Renlarex.Core.Data
     public enum DataActionResultStatus
     {
         Ok = 0,
-        Error = 1
+        Error = 1,
+        // names of the RENROZO macros (098)
+        Success = Ok,
+        Failure = Error
     }
 }

@@ -69,5 +69,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the RENROZO batches (086): the purchase capture by its number, a new order-related purchase order
         e4100 = Einkauf,
         BestellungAuftragsbezogenNeu = Einkauf,
+        // name of the RENROZO macros (098): a purchase delivery note
+        Erfassungsart_Lieferschein_Einkauf = Einkauf,
     }
 }

@@ -1,0 +1,69 @@
+using System.IO;
+using Renlarex.OfficeLine.Engine;
+using Xunit;
+
+namespace RenrozoPaletten.Tests
+{
+    /// <summary>The RENROZO macros of 098, started by the host runner's own entry.</summary>
+    public class RenrozoMacroTests
+    {
+        private static readonly string[] Plugins = { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.RealTimeData.dll" };
+
+        // RNZ-50: the shipping-unit dialog opens for a sales document type with shipping units (VLF), not for VSD,
+        // and always for a manual capture.
+        [Fact]
+        public void ValidateBelegartVe_NachBelegartUndManuell()
+        {
+            var file = PalDatabase.NewFile();
+            var output = new StringWriter();
+            var old = System.Console.Out;
+            System.Console.SetOut(output);
+            try
+            {
+                Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "ValidateBelegartVe", "_Kennzeichen=VLF", "_Erfassungsart=4000", "_IstManuell=false", "_ValidateOpen=false"));
+                Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "ValidateBelegartVe", "_Kennzeichen=VSD", "_Erfassungsart=4000", "_IstManuell=false", "_ValidateOpen=true"));
+                Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "ValidateBelegartVe", "_Kennzeichen=VSD", "_Erfassungsart=4000", "_IstManuell=true", "_ValidateOpen=false"));
+            }
+            finally { System.Console.SetOut(old); }
+            var lines = output.ToString();
+            int first = lines.IndexOf("_ValidateOpen"), second = lines.IndexOf("_ValidateOpen", first + 1), third = lines.IndexOf("_ValidateOpen", second + 1);
+            Assert.StartsWith("_ValidateOpen = True", lines.Substring(first));
+            Assert.StartsWith("_ValidateOpen = False", lines.Substring(second));
+            Assert.StartsWith("_ValidateOpen = True", lines.Substring(third));
+        }
+
+        // RNZ-52: two empty transport units are created for the driver, closed, and NTE1 exported with its pallet
+        // into a file (protocol number, export date).
+        [Fact]
+        public void Transporteinheiten_AnlegenSchliessenExportieren()
+        {
+            var file = PalDatabase.NewFile();
+            var export = Path.Combine(Path.GetTempPath(), "nte-" + System.Guid.NewGuid().ToString("N") + ".txt");
+            Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "EtikettierungCreateTransporteinheitLeer", "_AnzahlTransporteinheiten=2", "pLagerplatz=", "pKennzeichen=LKW", "pFahrer=Meier"));
+            Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "TransporteinheitExport", "Transporteinheiten=NTE1", "Dateiname=" + export));
+
+            Mandant man = PalDatabase.Open(file);
+            Assert.Equal(2, man.MainDevice.ExecuteScalar<int>("select count(*) from abaTransporteinheiten where Fahrer = 'Meier' and Kennzeichen = 'LKW'", null));
+            Assert.NotNull(man.MainDevice.ExecuteScalar<object>("select ExportiertDatum from abaTransporteinheiten where Transporteinheit = 'NTE1'", null));
+            Assert.StartsWith("NTE1;340123450000001014;2026;K-100;", File.ReadAllLines(export)[0]);
+        }
+
+        // RNZ-51: the placeholder group closing the special rule is removed; a rule without one stays.
+        [Fact]
+        public void PlatzhalterRemoveSonderregel_EntferntLetzteGruppe()
+        {
+            var file = PalDatabase.NewFile();
+            var output = new StringWriter();
+            var old = System.Console.Out;
+            System.Console.SetOut(output);
+            try
+            {
+                Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "PlatzhalterRemoveSonderregel", "_Sonderregel=K{YY}-{Zaehler}"));
+                Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "PlatzhalterRemoveSonderregel", "_Sonderregel=K{YY}X"));
+            }
+            finally { System.Console.SetOut(old); }
+            Assert.Contains("_Sonderregel = K{YY}-", output.ToString());
+            Assert.Contains("_Sonderregel = K{YY}X", output.ToString());
+        }
+    }
+}
