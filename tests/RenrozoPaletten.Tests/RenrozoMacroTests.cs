@@ -1,4 +1,5 @@
 using System.IO;
+using belnetor.Sage100.Integration.Data;
 using Renlarex.OfficeLine.Engine;
 using Xunit;
 
