@@ -106,3 +106,22 @@ CREATE TABLE abaWareneinsatzChargenHierarchieOut (
 GO
 -- Analysis characteristics (AnalyseMerkmalData) and their article assignment (ArtikelAnalyseMerkmalData)
 GO
+-- The analyses of a new batch (109 ChargeData.InsertIfNotExists): every active analysis characteristic of the article
+-- (its variant or all variants, 0) that the batch does not have yet, with the article's target and tolerances, numbered
+-- on from the company's last AnalysenID. @Modus (-1 from the callers) is passed through unread.
+CREATE PROCEDURE abaspInsertAnalysenByArtikelAnalysen @Mandant smallint, @Artikel varchar(255), @AuspraegungId int, @Charge varchar(255), @Modus smallint
+AS
+BEGIN
+    INSERT INTO dalnoViaAnalysen (Mandant, Artikelnummer, AuspraegungID, Charge, MerkmalID, Bezeichnung, MerkmalGruppe, Testmethode, Datum,
+        AnalysenID, SollwertNum, ToleranzAbsolutMinNum, ToleranzAbsolutMaxNum, SollwertText, ToleranzAbsolutMinText, ToleranzAbsolutMaxText,
+        SollwertDate, ToleranzAbsolutMinDate, ToleranzAbsolutMaxDate)
+    SELECT m.Mandant, m.Artikelnummer, @AuspraegungId, @Charge, m.MerkmalID, a.Bezeichnung, a.MerkmalGruppe, isnull(m.Testmethode, a.Testmethode), getdate(),
+        (SELECT isnull(max(x.AnalysenID), 0) FROM dalnoViaAnalysen x WHERE x.Mandant = @Mandant) + ROW_NUMBER() OVER (ORDER BY m.MerkmalID), m.SollwertNum, m.ToleranzAbsolutMinNum, m.ToleranzAbsolutMaxNum, m.SollwertText, m.ToleranzAbsolutMinText,
+        m.ToleranzAbsolutMaxText, m.SollwertDate, m.ToleranzAbsolutMinDate, m.ToleranzAbsolutMaxDate
+    FROM abaArtikelAnalysenMerkmale m
+    LEFT JOIN abaAnalysenMerkmale a ON a.Mandant = m.Mandant AND a.MerkmalID = m.MerkmalID
+    WHERE m.Mandant = @Mandant AND m.Artikelnummer = @Artikel AND m.AuspraegungID IN (@AuspraegungId, 0) AND isnull(m.Aktiv, -1) <> 0
+        AND NOT EXISTS (SELECT 1 FROM dalnoViaAnalysen v WHERE v.Mandant = m.Mandant AND v.Artikelnummer = m.Artikelnummer
+            AND v.AuspraegungID = @AuspraegungId AND v.Charge = @Charge AND v.MerkmalID = m.MerkmalID)
+END
+GO

@@ -20,3 +20,15 @@ ALTER TABLE ELBELORPpsFaBelege ADD USER_FALetztesMHD datetime NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('PpsFaBelege', 'USER_FALetztesMHD', 4, 'FALetztesMHD', 255, -1, 0, 0, 0)
 GO
+ALTER TABLE ELBELORPpsFaBelege ADD USER_MengeHandelseinheitVEEtikettierung decimal(21,8) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('PpsFaBelege', 'USER_MengeHandelseinheitVEEtikettierung', 2, 'MengeHandelseinheitVEEtikettierung', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_DruckerVEEtikettierung varchar(255) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('PpsFaBelegePositionen', 'USER_DruckerVEEtikettierung', 1, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORPpsArbeitsplaetze ADD USER_DruckerVEEtikettierung varchar(255) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('PpsArbeitsplaetze', 'USER_DruckerVEEtikettierung', 1, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0)
+GO
