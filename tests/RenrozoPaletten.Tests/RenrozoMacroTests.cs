@@ -66,5 +66,27 @@ namespace RenrozoPaletten.Tests
             Assert.Contains("_Sonderregel = K{YY}-", output.ToString());
             Assert.Contains("_Sonderregel = K{YY}X", output.ToString());
         }
+            // RNZ-27: labelling of order 5001 starts at work place AP07 (state, work place, printer, quantity on the order);
+        // a shipping unit made there gets 24 K-100 with a new batch of the order and the batch's analyses. Without a
+        // running labelling's work place argument the macro cancels.
+        [Fact]
+        public void Etikettierung_StartUndVersandeinheit()
+        {
+            var file = PalDatabase.NewFile();
+            string[] plugins = { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.Etikettierung.RealTimeData.dll" };
+            Assert.Equal(0, PalDatabase.Run(file, plugins, "macro", "EtikettierungStart", "pBelId=5001", "_EtikettierungBereich=1", "pArbeitsplatz=AP07", "pDrucker=Etikett-01", "pMenge=24"));
+            Assert.Equal(0, PalDatabase.Run(file, plugins, "macro", "EtikettierungCreateVe", "pBelId=5001", "_EtikettierungBereich=1", "pArbeitsplatz=AP07", "pMenge=24", "_AnzahlVersandeinheiten=1"));
+            Assert.NotEqual(0, PalDatabase.Run(file, plugins, "macro", "EtikettierungCreateVe", "pBelId=5001", "_EtikettierungBereich=1", "pMenge=24"));
+
+            Mandant man = PalDatabase.Open(file);
+            var dev = man.MainDevice;
+            Assert.Equal(1, dev.ExecuteScalar<int>("select USER_StatusVEEtikettierung from ELBELORPpsFaBelege where BelID = 5001", null));
+            Assert.Equal("AP07", dev.ExecuteScalar<string>("select USER_ArbeitsplatzVEEtikettierung from ELBELORPpsFaBelege where BelID = 5001", null));
+            string charge = dev.ExecuteScalar<string>("select c.Charge from abaPalettenPosChargen c join abaPaletten p on p.Versandeinheit = c.Versandeinheit where p.ProdAuftragNr = 5001 and p.MaschinenNr = 'AP07'", null);
+            Assert.Equal(24m, dev.ExecuteScalar<decimal>("select Menge from abaPalettenPosChargen where Charge = @charge", new { charge }));
+            Assert.Equal(5001, dev.ExecuteScalar<int>("select USER_FaBelID from ELBELORChargen where Charge = @charge", new { charge }));
+            Assert.Equal(2, dev.ExecuteScalar<int>("select count(*) from dalnoViaAnalysen where Charge = @charge", new { charge }));
+            Assert.Equal(1, dev.ExecuteScalar<int>("select count(*) from abaPaletten where ProdAuftragNr = 5001 and MaschinenNr = 'AP07'", null));
+        }
     }
 }
