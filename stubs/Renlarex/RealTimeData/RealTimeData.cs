@@ -69,8 +69,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
-        /// <summary>The values of a multi-value parameter (e.g. the selected rows of a list, $Me($IndexSelected).Field), each in Value.</summary>
-        public System.Collections.Generic.List<NamedParameter> ValueList { get; set; } = new System.Collections.Generic.List<NamedParameter>();
+        /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each.</summary>
+        public List<NamedParameter> ValueList { get; set; } = new List<NamedParameter>();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
@@ -156,6 +156,8 @@ namespace Renlarex.OfficeLine.Engine
         protected Mandant Mandant { get; private set; }
         protected string FunctionName { get; private set; }
         protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        /// <summary>The call's own parameters as the AppDesigner passes them ("ID:=86;…", read with Expression.GetParameter).</summary>
+        public string CustomParam { get; set; }
 
         /// <summary>The screen's data the call works on (its child sets by name).</summary>
         protected Renlarex.Core.Data.DataContainer Data { get; private set; } = new Renlarex.Core.Data.DataContainer();

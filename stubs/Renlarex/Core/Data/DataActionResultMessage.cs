@@ -15,7 +15,8 @@ namespace Renlarex.Core.Data
         Info = 0,
         Warning = 1,
         Error = 2,
-        // name of the RENROZO macros (098)
-        Information = Info
+        // names of the conditions' RealTimeData (069) and the RENROZO macros (098)
+        Information = Info,
+        Informational = Info
     }
 }

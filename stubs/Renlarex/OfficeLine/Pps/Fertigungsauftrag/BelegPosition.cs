@@ -37,6 +37,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             Schwund = r.GetDecimal("Schwund");
             Dimensionstext = r.GetString("Dimensionstext");
             RessourceNummerAG = r.GetString("RessourceNummerAg");
+            BelegHandleNachfolgerIntern = r.GetInt32("BelIDNachfolger");
         }
 
         /// <summary>The work place of an operation position (AG).</summary>
@@ -51,6 +52,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public int BelegPositionsHandle { get; set; }
         /// <summary>The handle of a position not saved yet.</summary>
         public int BelegPositionsHandleIntern { get; set; }
+        /// <summary>The production order that makes this position's material (a sub-assembly), 0 for none.</summary>
+        public int BelegHandleNachfolgerIntern { get; set; }
         public short Position { get; set; }
         /// <summary>MA material, AP work place, MI worker, AG operation, FF external production, ...</summary>
         public string RessourceTyp { get; set; } = string.Empty;

@@ -71,5 +71,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         BestellungAuftragsbezogenNeu = Einkauf,
         // name of the RENROZO macros (098): a purchase delivery note
         Erfassungsart_Lieferschein_Einkauf = Einkauf,
+        // name of the conditions' RealTimeData (069): a customer invoice is a sales capture
+        LiteraDebitorenRechnung = Verkauf,
     }
 }

@@ -28,6 +28,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
+            // the key order of the host's GetItem: purchase (Mandant, VorID), sales (VorID, Mandant) (074)
+            EKVorgaenge = new EntityTable<EKVorgaengeItem>(device, "KHKEKVorgaenge", "Mandant", "VorID");
+            VKVorgaenge = new EntityTable<VKVorgaengeItem>(device, "KHKVKVorgaenge", "VorID", "Mandant");
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Stapelkennung", "Stapeltyp", "Mandant");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "ID", "Mandant");
             Mandanten = new EntityTable<MandantenItem>(device, "ELBELORMandanten", "Mandant", "Eigenschaft", "Jahr", "PartnerId");
@@ -56,6 +59,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             AdressenBelegartenEMailZuordnung = new EntityTable<AdressenBelegartenEMailZuordnungItem>(device, "ELBELORAdressenBelegartenEMailZuordnung", "Mandant", "ID");
             Gruppen = new GruppenTable(device);
             EmailTexte = new EntityTable<EmailTexteItem>(device, "ELBELOREmailTexte", "Benutzer", "Sprache", "Belegart", "Mandant");
+            // 101
+            PpsDispostapel = new EntityTable<PpsDispostapelItem>(device, "ELBELORPpsDispoStapel", "Stapelkennung", "Mandant");
+            PpsDispostapelPositionen = new EntityTable<PpsDispostapelPositionenItem>(device, "ELBELORPpsDispoStapelPositionen", "ID", "Mandant");
+            DispostapelPositionenVerursacher = new PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet>(device, "ELBELORDispoStapelPositionenVerursacher", "Verursachertyp", "DispoPosID", "DispoPosTyp", "VerursacherID", "VerursacherSubID", "Mandant");
+            EKBelegePositionenBedarfVerursacher = new PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet>(device, "ELBELOREKBelegePositionenBedarfVerursacher", "Mandant", "BelPosID", "VerursacherID", "Verursachertyp");
+            PpsFaBelegeBedarfVerursacher = new PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet>(device, "ELBELORPpsFaBelegeBedarfVerursacher", "Mandant", "BelID");
+            VKVorgaengePositionen = new EntityTable<VKVorgaengePositionenItem>(device, "ELBELORVKVorgaengePositionen", "VorPosID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
@@ -79,6 +89,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<KontokorrentItem> Kontokorrent { get; }
         public EntityTable<AdressenItem> Adressen { get; }
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
+        public EntityTable<EKVorgaengeItem> EKVorgaenge { get; }
+        public EntityTable<VKVorgaengeItem> VKVorgaenge { get; }
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public EntityTable<MandantenItem> Mandanten { get; }
@@ -105,6 +117,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<AdressenBelegartenEMailZuordnungItem> AdressenBelegartenEMailZuordnung { get; }
         public EntityTable<EmailTexteItem> EmailTexte { get; }
         public GruppenTable Gruppen { get; }
+        public EntityTable<PpsDispostapelItem> PpsDispostapel { get; }
+        public EntityTable<PpsDispostapelPositionenItem> PpsDispostapelPositionen { get; }
+        public PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet> DispostapelPositionenVerursacher { get; }
+        public PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet> EKBelegePositionenBedarfVerursacher { get; }
+        public PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet> PpsFaBelegeBedarfVerursacher { get; }
+        public EntityTable<VKVorgaengePositionenItem> VKVorgaengePositionen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
     }
 }
