@@ -72,16 +72,23 @@ namespace RenrozoPaletten.Tests
             Assert.True(dev.ExecuteScalar<bool>("select IstVerarbeitet2Fertigmeldung from abaPaletten where MaschinenNr = '7' and ProdAuftragNr = 5001", null));
         }
 
-        // RNZ-29: the table import prints the label of a unit in stock (print-only row, marked imported) and stores the error
-        // of a row that asks for a unit of an unknown production order (status 2).
+        // RNZ-29: the table import makes and books a unit of 24 K-100 batch C8 for order 5001 (completion feedback, row
+        // imported with the unit), prints the label of a unit in stock (print-only row, marked imported) and stores the
+        // error of a row that asks for a unit of an unknown production order (status 2).
         [Fact]
-        public void TableImport_DruckzeileImportiertFehlerzeileGemerkt()
+        public void TableImport_VersandeinheitDruckzeileFehlerzeile()
         {
             var man = PalDatabase.Open();
             var dev = man.MainDevice;
             dev.Execute("INSERT INTO abaPalettenEtiketten (Mandant, Versandeinheit, VerarbeitungModus) VALUES (1, 340123450000001014, 4)", null);
             dev.Execute("INSERT INTO abaPalettenEtiketten (Mandant, ProdAuftragNr, Menge, VerarbeitungModus) VALUES (1, 9999, 24, 1)", null);
+            dev.Execute("INSERT INTO abaPalettenEtiketten (Mandant, ProdAuftragNr, MaschinenNr, Menge, Charge, VerarbeitungModus) VALUES (1, 5001, '7', 24, 'C8', 3)", null);
             new TableImportJob(man, "FM").Execute();
+
+            long ve = dev.ExecuteScalar<long>("select Versandeinheit from abaPalettenEtiketten where ID = 3", null);
+            Assert.Equal(24m, dev.ExecuteScalar<decimal>("select Menge from abaPalettenPosChargen where Versandeinheit = @ve and Charge = 'C8'", new { ve }));
+            Assert.Equal(24m, dev.ExecuteScalar<decimal>("select Menge from ELBELORPpsRueckmeldungen where BelID = 5001 and Typ = 6 and RueckmeldungID > 4", null));
+            Assert.Equal(1, dev.ExecuteScalar<int>("select Status from abaPalettenEtiketten where ID = 3", null));
 
             Assert.Equal(1, dev.ExecuteScalar<int>("select Status from abaPalettenEtiketten where ID = 1", null));
             Assert.Equal(-1, dev.ExecuteScalar<int>("select IstImportiert from abaPalettenEtiketten where ID = 1", null));
