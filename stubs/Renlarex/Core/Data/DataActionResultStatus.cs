@@ -7,6 +7,9 @@ namespace Renlarex.Core.Data
         Error = 1,
         Concurrency = 2,
         // done, with warnings or notes for the user (069)
-        OkWarning = 3
+        OkWarning = 3,
+        // names of the RENROZO macros (098)
+        Success = Ok,
+        Failure = Error
     }
 }
