@@ -3126,3 +3126,23 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 056 059 (ErwKundLiefPflege, EKL-05): the references of a sales position (a cancellation's Referenz1 = the cancelled
+-- position)
+CREATE TABLE KHKVKBelegePositionenReferenz (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    BelPosID int NOT NULL,
+    Referenz1 int NULL,
+    PRIMARY KEY (Mandant, BelPosID)
+)
+GO
+-- 056 059 (EKL-05): the EU country a sales document is delivered to, its reference number; the position kind as the
+-- proof of arrival reads it (PosType, 1 = article), the position's second description
+ALTER TABLE ELBELORVKBelege ADD EULand varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Referenznummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD PosType smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung2 varchar(255) NULL
+GO

@@ -1,3 +1,5 @@
+using System;
+using Dapper;
 using System.Linq;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.ErwKundLiefPflege.GARRITIX;
@@ -137,6 +139,29 @@ namespace Wawi3.Tests
                 belnetor.Sage100.Integration.Security.GetLicense(man, 42, "Erweiterte Kunden- und Lieferanten-Pflege", 3, false, false, true, errors);
                 Assert.NotEqual(0, errors.Count);
             }
+        }
+
+        // EKL-05: the proof of arrival for customer D100 in December (macro GelangensbestaetigungMacro) lists invoice 8001
+        // with its delivery note 6001, net of the credit note's 6 pieces; asked again for documents not yet printed, it
+        // finds none: the macro is cancelled with that message and writes no second proof.
+        [Fact]
+        public void Gelangensbestaetigung_InvoiceNetOfCreditNote()
+        {
+            var file = Wawi3Database.NewFile("ekl-05.sql");
+            var rtd = new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.dll" };
+            string[] Macro(int modus) => new[] { "macro", "GelangensbestaetigungMacro", "_Id=0", "_Kunde=D100", "_DatumVon=2026-12-01", "_DatumBis=2026-12-31", "_MitChargen=true", "_MitSeriennummern=false", "_Modus=" + modus };
+            Assert.Equal(0, Wawi3Database.Run(file, rtd, Macro(0)));
+            using (var man = Wawi3Database.Open(file))
+            {
+                var pos = man.MainDevice.RealConnection.QuerySingle("SELECT RechnungBelegnummer, LieferscheinBelegnummer, Menge, RechnungBetrag FROM abaGelangensbestaetigungPositionen");
+                Assert.Equal(8001L, (long)pos.RechnungBelegnummer);
+                Assert.Equal(6001L, (long)pos.LieferscheinBelegnummer);
+                Assert.Equal(30m, Convert.ToDecimal(pos.Menge));
+                Assert.Equal(15m, Convert.ToDecimal(pos.RechnungBetrag));
+            }
+            Assert.Equal(3, Wawi3Database.Run(file, rtd, Macro(1)));
+            using (var man = Wawi3Database.Open(file))
+                Assert.Equal(1, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaGelangensbestaetigung"));
         }
     }
 }
