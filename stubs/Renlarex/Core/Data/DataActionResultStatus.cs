@@ -4,6 +4,9 @@ namespace Renlarex.Core.Data
     public enum DataActionResultStatus
     {
         Ok = 0,
-        Error = 1
+        Error = 1,
+        Concurrency = 2,
+        // done, with warnings or notes for the user (069)
+        OkWarning = 3
     }
 }
