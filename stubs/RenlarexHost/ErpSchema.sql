@@ -3145,6 +3145,7 @@ GO
 ALTER TABLE ELBELORVKBelegePositionen ADD PosType smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung2 varchar(255) NULL
+GO
 -- 101 102 128 Verfuegbarkeit: production planning stacks and their lines, the demand causers of planning stack lines
 CREATE TABLE ELBELORPpsDispoStapel (
     Mandant smallint NOT NULL,
