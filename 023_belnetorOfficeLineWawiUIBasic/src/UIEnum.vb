@@ -14,6 +14,9 @@ Public Class UIEnum
         SECURITY_APP_UI_ABSATZ = 40
         ' the name 142 gives the booking import of the accounting (Pelriro)
         GWSTASKJ = SECURITY_APP_UI_PELRIRO
+        ' the names 124 and 171 give the address and sales-plan imports
+        UIAdressen = SECURITY_APP_UI_ADRESSEN
+        Absatzplanung = SECURITY_APP_UI_ABSATZ
 
         SECURITY_APP_UI_CUSTOM = 99
     End Enum
@@ -25,6 +28,9 @@ Public Class UIEnum
 		UIProtokollTypAbsatz = 3
         UIProtokollTypPaletten = 4
         UIProtokollTypPelriro = 5
+        ' the names 124 and 171 give the address and sales-plan protocols
+        Adressen = UIProtokollTypAdressen
+        Absatzplanung = UIProtokollTypAbsatz
 	End Enum
 
     ''' <summary>

@@ -32,6 +32,8 @@ namespace Renlarex.OfficeLine.Data
         object this[int index] { get; }
         /// <summary>Whether the record set has the column <paramref name="name"/>.</summary>
         bool Contains(string name);
+        /// <summary>The value of column <paramref name="name"/> of the current row.</summary>
+        object GetValue(string name);
         void MoveFirst();
         void MoveNext();
         void MovePrevious();

@@ -56,6 +56,9 @@ namespace Renlarex.OfficeLine.Engine
             }
         }
 
+        /// <summary>The first day of period <paramref name="periode"/> (PeriodeGesamt); DateTime.MinValue when there is none.</summary>
+        public DateTime Periode2Date(int periode) { var b = this[new PeriodenWert(periode)].Beginn; return b == default(DateTime) ? DateTime.MinValue : b; }
+
         /// <summary>The last period the company has (highest PeriodeGesamt).</summary>
         public Periode LastValidPeriod =>
             this[new PeriodenWert(_man.MainDevice.Lookup.GetInt32("MAX(PeriodeGesamt)", "ELBELORMandantenPerioden", "Mandant = " + _man.Id))];

@@ -8,6 +8,9 @@ namespace Renlarex.OfficeLine.Engine
         public PeriodenManager(Mandant man) { _man = man; Perioden = new Perioden(man); }
 
         public Perioden Perioden { get; }
+        /// <summary>The planning and overall periods (the stand-in keeps one set of company periods).</summary>
+        public Perioden PeriodenPlanung => Perioden;
+        public Perioden PeriodenGesamt => Perioden;
 
         /// <summary>The period <paramref name="anzahl"/> periods after <paramref name="wert"/> (the next rows of ELBELORMandantenPerioden).</summary>
         public PeriodenWert PeriodeAdd(int anzahl, PeriodenWert wert, bool mitAbschlussperioden)

@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Engine
     {
         Basismengeneinheit = 0,
         Basis = Basismengeneinheit,
+        // the name 171 gives it
+        Basisart = Basismengeneinheit,
         LagerMengeneinheit = 1,
         Lager = LagerMengeneinheit,
         LagerMengenart = LagerMengeneinheit,

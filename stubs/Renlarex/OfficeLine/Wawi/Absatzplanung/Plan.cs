@@ -4,6 +4,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
+using System.Linq;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 
@@ -29,6 +30,15 @@ namespace Renlarex.OfficeLine.Wawi.Absatzplanung
         public string BenutzerGeaendert { get; set; }
         public DateTime DatumGeaendert { get; set; }
         public List<PlanPosition> Positionen { get; } = new List<PlanPosition>();
+        public string Memo { get; set; } = string.Empty;
+
+        /// <summary>Sets start and end of the plan to the first and last date of its positions (when it has any).</summary>
+        public void TermineUpdate()
+        {
+            if (Positionen.Count == 0) return;
+            PlanungStart = Positionen.Min(p => p.Datum);
+            PlanungEnde = Positionen.Max(p => p.Datum);
+        }
 
         /// <summary>A new, empty plan of the company.</summary>
         public bool Initialize(Mandant mandant)

@@ -15,6 +15,7 @@ namespace Renlarex.OfficeLine.Wawi.Absatzplanung
         public string Artikelgruppe { get; set; }
         public DateTime Datum { get; set; }
         public decimal MengeBasis0 { get; set; }
+        public decimal MengeBasis1 { get; set; }
         public string BenutzerErstellt { get; set; }
         public DateTime DatumErstellt { get; set; }
         public string BenutzerGeaendert { get; set; }

@@ -27,6 +27,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             EKBelegarten = new EKBelegartenTable(device);
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
+            BankverbindungenD = new EntityTable<BankverbindungenDItem>(device, "ELBELORBankverbindungenD", "ID", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Stapelkennung", "Stapeltyp", "Mandant");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "ID", "Mandant");
@@ -63,6 +64,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<IVBelegeItem> IVBelege { get; }
         public IVBelegePositionenRepository IVBelegePositionen { get; }
         public EntityTable<LagerplaetzeItem> Lagerplaetze { get; }
+        public EntityTable<BankverbindungenDItem> BankverbindungenD { get; }
         public EntityTable<ArtikelItem> Artikel { get; }
         public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
         public EntityTable<LagerorteItem> Lagerorte { get; }
