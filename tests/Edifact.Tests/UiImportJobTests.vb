@@ -96,4 +96,18 @@ Public Class UiImportJobTests
         Assert.Contains("Für Universalimport-Pelriro (7) ist keine Lizenz vorhanden.", out)
     End Sub
 
+    ' VUI-11: the sales-plan import (no caller in the product) is started as the runner does: plan, importer, definition; the
+    ' import stops at the licence check of the sales-plan import, nothing is imported.
+    <Fact>
+    Public Sub AbsatzImport_StopsAtLicence_Run()
+        Dim out = Runner(NewUiFile(), "--plugin", Path.Combine(Bin, "belnetor.OfficeLine.Wawi.UI.Absatz.dll"),
+                         "invoke", "Renlarex.OfficeLine.Wawi.Absatzplanung.Plan.new", "--then", "$1.Initialize",
+                         "--then", "belnetor.OfficeLine.Wawi.UI.Absatz.BusinessLogic.AbsatzImporter.new", "--then", "$3.Initialize", "$1",
+                         "--then", "belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic.UiImportDefinition.new", "--then", "$5.Initialize", "SECURITY_APP_UI_ABSATZ",
+                         "--then", "$3.Import", "$5", "--then", "$3.Errors")
+        Assert.Contains("$4 $3.Initialize = True", out)
+        Assert.Contains("$7 $3.Import = False", out)
+        Assert.Contains("Die Lizenzprüfung für Universalimport-Absatzplanung ist fehlgeschlagen.", out)
+    End Sub
+
 End Class
