@@ -18,9 +18,17 @@ namespace RenlarexHost
 {
     internal static class DocumentContexts
     {
-        /// <summary>The context for a document list id, or null when the id is none or no BelID is given.</summary>
+        /// <summary>The context for a document list id, or null when the id is none or no BelID (FaBelID) is given.</summary>
         public static GarritixContextEngine Create(Mandant man, L id, Dictionary<string, string> args, ref Beleg beleg)
         {
+            // a production order's events (042): FaBelID=<n>, with FaSave=1 the context of saving it
+            if (args.TryGetValue("FaBelID", out var faBelId))
+            {
+                var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
+                if (!fa.Load(int.Parse(faBelId, CultureInfo.InvariantCulture))) throw new ArgumentException("production order " + faBelId + " not found");
+                return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
+                                                  : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -67,6 +75,9 @@ namespace RenlarexHost
                 case L.EKBelegSave:
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
                 case L.VKBelegPositionClone:
+                // the conditions (067): a position copied (also across two documents)
+                case L.BelegpositionAfterCopy:
+                case L.BelegpositionAfterCopy2HBelege:
                 case L.VKBelegPositionCopyValues:
                 case L.PositionsKopieren_VK_rechterlinker:
                 case L.PositionsKopieren_VK_rechterOrderer:
@@ -81,11 +92,23 @@ namespace RenlarexHost
                 case L.VKBelegPositionPriceGetPriceSetMengeArt:
                 case L.VkBelegPositionSetArtikel:
                 case L.EkBelegPositionSetArtikel:
+                // a position deleted (042, 018)
+                case L.PositionDeleteAfter:
+                // the conditions (067): a position transformed, its article or quantity set, deleted
+                case L.BelegpositionAfterTransform:
+                case L.BelegpositionAfterSetArtikelAnzahl:
+                case L.BelegpositionAfterSetMenge:
+                case L.BelegpositionAfterDelete:
                     return new GarritixContextBelegPosition(man, id, pos);
+                // the document proxy loaded (042)
+                case L.BelegAfterLoad:
+                    return new GarritixContextBelegProxyAfterLoad(man, id, beleg);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
+                case L.BelegProxyAfterTransformVorgang:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
                 case L.belCustomizingTransform:
+                case L.BelegAfterTransform:
                     // the transformed document (BelID) and its source document (QuellBelID)
                     return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var q) ? int.Parse(q, CultureInfo.InvariantCulture) : 0);
                 case L.VerkaufBelegToLieferschein:
@@ -152,7 +175,18 @@ namespace RenlarexHost
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.EKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
+                // the additional costs' transform events (184): a position loaded for the transform, the transformed
+                // document (BelID) after the transform with its source (QuellBelID), position values copied
+                case L.BelegPositionLoadForTransform:
+                case L.BelegPositionVorsystemLoadForTransform:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.BelegAfterTransform:
+                case L.BelegVorsystemAfterTransform:
+                    var ursprung = new Beleg(man, beleg.Erfassungsart);
+                    var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
+                    return new GarritixContextBelegProxyAfterTransform(beleg, qb, ursprung.Load(qb) ? ursprung : null);
                 case L.PelriroUebergabeVk:
+                case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
                     return new GarritixContextBeforePelriroUebergabe(man, id, beleg, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Rechnung { BuchungsDatum = beleg.Belegdatum, Periode = beleg.Periode });
                 // the additional costs' document events (184): before save, archive save, after save/delete
@@ -169,10 +203,12 @@ namespace RenlarexHost
                 case L.BelegVorsystemAfterDelete:
                     return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
                 case L.BelegToBelegContainer:
+                case L.BelegProxyToContainer:
                 case L.BelegToBelegProxyContainer:
                     PrintContainer = container;
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
                 case L.BelegContainerToBeleg:
+                case L.BelegProxyFromContainer:
                 case L.BelegProxyContainerToBeleg:
                     return new GarritixContextBelegProxyContainerToBeleg(man, id, beleg, container);
                 // extended tax cases (099) and customer/supplier maintenance (137): save and check, transform, article set,
@@ -196,6 +232,13 @@ namespace RenlarexHost
                     return new GarritixContextBelegPosition(man, id, pos);
                 case L.BelegdruckPositionKopf:
                 case L.BelegdruckSummenfooter:
+                // the additional costs' print lists (147): foot text of a direct invoice, order/delivery-note positions
+                case L.DirektrechnungFusstext:
+                case L.DirektrechnungFusstext2:
+                case L.AufArtikelposition:
+                case L.AufAuftragPos:
+                case L.LsArtikelpos:
+                case L.LsArtikelposLts:
                     return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
                     {
                         ConnectionID = args.TryGetValue("ConnectionID", out var cid2) ? int.Parse(cid2, CultureInfo.InvariantCulture) : 1,
@@ -217,9 +260,11 @@ namespace RenlarexHost
                     PrintContainer = container;
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
                 case L.BelegPositionToDataContainer:
+                case L.Belegposition_BelegProxyToContainer:
                     PrintContainer = container;
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.DataContainerToBelegPosition:
+                case L.Belegposition_BelegProxyFromContainer:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 case L.BelegProxyBeforeSave:
                 case L.BelegProxyBeforeSaveUndClose:

@@ -1,0 +1,94 @@
+using System;
+using System.Linq;
+using belnetor.Sage100.Integration.Data;
+using Dapper;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
+using Renlarex.Shared.RealTimeData.Common;
+using Xunit;
+
+namespace Disposition.Tests
+{
+    /// <summary>The jobs of 053 (the disposition cockpit's macros, library calls, screens' processes and data services),
+    /// started as the host runner starts them.</summary>
+    public class Dispo053JobTests
+    {
+        private static readonly System.Reflection.Assembly Rtd = typeof(belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisArtikelGraph).Assembly;
+
+        /// <summary>Runs a macro of 053 by its class name as the runner's "macro" command does.</summary>
+        private static NamedParameters Macro(Mandant man, string cls, out bool cancel, out string message, params string[] pairs)
+        {
+            var type = Rtd.GetTypes().Single(t => t.Name == cls && typeof(MacroProcessBase).IsAssignableFrom(t));
+            var prms = new NamedParameters();
+            prms.AddRange(pairs.Select(p => new NamedParameter(p.Substring(0, p.IndexOf('=')), p.Substring(p.IndexOf('=') + 1))));
+            try { return ((MacroProcessBase)Activator.CreateInstance(type, true)).Run(man, prms, out cancel, out message); }
+            catch (Exception e) { throw new Exception(e.ToString()); }
+        }
+
+        // DISPO-04: the user's changed planning row of the loaf becomes a production order (052 FaBuildEngine through
+        // the macro ProduktionsauftragErstellen): quantity, location; the row is done and the result written.
+        [Fact]
+        public void ProduktionsauftragErstellen_CreatesProductionOrder()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "ProduktionsauftragErstellen", out var cancel, out var msg, "_Method=ProduktionsauftragErstellenExecute",
+                    "_MitUnterbaugruppen=0", "_Losgroesse=0", "_Einlasten=0", "_Kapazitaetsbelegung=0", "_FertigungsauftragModus=0");
+                Assert.False(cancel, msg);
+                Assert.Equal("1", result.TryGetItem("_AnzahlBelege").Value);
+                var conn = man.MainDevice.RealConnection();
+                var fa = conn.QuerySingle("select BelID, Artikelnummer, Sollmenge, USER_Standort from ELBELORPpsFaBelege where Mandant = 1");
+                Assert.Equal("D-200", (string)fa.Artikelnummer);
+                Assert.Equal(100m, Convert.ToDecimal(fa.Sollmenge));
+                Assert.Equal("ohne", (string)fa.USER_Standort);
+                Assert.Equal(fa.BelID.ToString(), conn.QuerySingle<string>("select HauptId from abaDisDisponierenResult where Mandant = 1"));
+                Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Artikelnummer = 'D-200'"));
+            }
+        }
+
+        // DISPO-05: the flour's framework quantity (2000 kg = 80 sacks) becomes a purchase framework contract with its
+        // first planned call-off and the contract's purchase document (052 RahmenvertragBuildEngine, macro RahmvertragEinkaufErstellen).
+        [Fact]
+        public void RahmvertragEinkaufErstellen_CreatesFrameworkContract()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                foreach (var sql in System.IO.File.ReadAllText(DispoDatabase.Data("dispo-053-rahmen.sql")).Split(new[] { "\nGO" }, StringSplitOptions.RemoveEmptyEntries))
+                    if (sql.Contains("UPDATE")) conn.Execute(sql.Substring(sql.IndexOf("UPDATE")));
+                var result = Macro(man, "RahmvertragEinkaufErstellen", out var cancel, out var msg);
+                Assert.False(cancel, msg);
+                Assert.Equal("1", result.TryGetItem("_AnzahlBelege").Value);
+                var rv = conn.QuerySingle("select Id, Typ, Kto, Rahmenmenge, Rahmenpreis, USER_Standort from ELBELORRahmenvertrag where Mandant = 1 and Artikelnummer = 'D-100'");
+                Assert.Equal("EK", (string)rv.Typ);
+                Assert.Equal("L-100", (string)rv.Kto);
+                Assert.Equal(80m, Convert.ToDecimal(rv.Rahmenmenge));
+                Assert.Equal("ohne", (string)rv.USER_Standort);
+                Assert.Equal(new DateTime(2027, 2, 1), conn.QuerySingle<DateTime>("select Datum from ELBELORRahmenvertragPositionen where RahmenId = @Id", new { Id = (long)rv.Id }));
+                Assert.Equal("L-100", conn.QuerySingle<string>("select A0Empfaenger from KHKEKBelege where Mandant = 1"));
+                Assert.Equal(rv.Id.ToString(), conn.QuerySingle<string>("select HauptId from abaDisDisponierenResult where Mandant = 1"));
+            }
+        }
+
+        // DISPO-06: the loaf's planning row becomes a sales document to the location's default customer (052
+        // VerkaufsbelegBuildEngine, macro class VerkaufsbelegErstellen): one position of 100 pieces on the row's date.
+        [Fact]
+        public void VerkaufsbelegErstellen_CreatesSalesDocument()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "VerkaufsbelegErstellen", out var cancel, out var msg, "_Belegkennzeichen=VVA");
+                Assert.False(cancel, msg);
+                Assert.Equal("1", result.TryGetItem("_AnzahlBelege").Value);
+                var conn = man.MainDevice.RealConnection();
+                var beleg = conn.QuerySingle("select BelID, Belegkennzeichen, A0Empfaenger, USER_Standort from KHKVKBelege where Mandant = 1");
+                Assert.Equal("D-500", (string)beleg.A0Empfaenger);
+                Assert.Equal("ohne", (string)beleg.USER_Standort);
+                var pos = conn.QuerySingle("select Artikelnummer, MengeBasis, Liefertermin from KHKVKBelegePositionen where BelID = @BelID", new { BelID = (long)beleg.BelID });
+                Assert.Equal("D-200", (string)pos.Artikelnummer);
+                Assert.Equal(100m, Convert.ToDecimal(pos.MengeBasis));
+                Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Artikelnummer = 'D-200'"));
+            }
+        }
+    }
+}
