@@ -19,6 +19,15 @@ Public Class UiGarritixHelper
         belnetorUiBelegeBeforeImportBelegProperties
         belnetorUiBelegeAfterImportBelegProperties
         belnetorUiPalettenenLookupLagerplatz = 53001
+        ' the names 124 gives the address lists
+        Adressen_Lookup = belnetorUiAdressenLookupAdresse
+        Kontokorrent_Lookup = belnetorUiAdressenLookupKontokorrent
+        Bankverbindungen_Lookup = belnetorUiAdressenLookupBankverbindung
+        Kontokorrent_Adresse_Lookup = belnetorUiAdressenLookupKontokorrentAdresse
+        Adressen_Angelegt = belnetorUiAdressenAdresseSaved
+        Kunden_Angelegt = belnetorUiAdressenKundeSaved
+        Lieferanten_Angelegt = belnetorUiAdressenLieferantSaved
+        Bankverbindungen_Angelegt = belnetorUiAdressenBankverbindungSaved
     End Enum
 
     ''' <summary>

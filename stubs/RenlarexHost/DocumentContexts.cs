@@ -108,7 +108,6 @@ namespace RenlarexHost
                 case L.BelegProxyAfterTransformVorgang:
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
                 case L.belCustomizingTransform:
-                case L.BelegAfterTransform:
                     // the transformed document (BelID) and its source document (QuellBelID)
                     return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var q) ? int.Parse(q, CultureInfo.InvariantCulture) : 0);
                 case L.VerkaufBelegToLieferschein:

@@ -3197,3 +3197,26 @@ GO
 -- 052 053 (disposition sales documents, stock documents screen): the location of a sales document
 ALTER TABLE ELBELORVKBelege ADD USER_Standort varchar(255) NULL
 GO
+-- 124 (address import): first contact and postal town of an address, the collective-account setting of an account, the
+-- bank accounts of addresses, the tax code of a (collective) general ledger account
+ALTER TABLE ELBELORAdressen ADD Erstkontakt datetime NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostOrt varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD Sammelkto smallint NULL
+GO
+ALTER TABLE ELBELORSachkonten ADD Steuercode smallint NULL
+GO
+CREATE TABLE ELBELORBankverbindungenD (
+    ID int NOT NULL,
+    Mandant smallint NOT NULL,
+    Adresse int NULL,
+    Attribut int NULL,
+    BLZ varchar(255) NULL,
+    Konto varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    ZahlungStandard smallint NULL,
+    LastschriftStandard smallint NULL,
+    PRIMARY KEY (ID, Mandant)
+)
+GO

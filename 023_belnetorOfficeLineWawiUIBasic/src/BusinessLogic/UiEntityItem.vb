@@ -6,6 +6,7 @@ Imports Renlarex.OfficeLine.Shared
 Namespace BusinessLogic
 
     Public Class UiEntityItem
+        Inherits EntityItem
 
         Public Sub New(ByVal entityItem As EntityItem, ByVal uiKey As Object)
             Me.EntityItem = entityItem

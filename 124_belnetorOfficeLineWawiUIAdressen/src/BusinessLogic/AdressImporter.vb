@@ -678,7 +678,7 @@ Public Class AdressImporter
 
         Dim myAppName As String = Security.GetSecurityAppName(UIEnum.SECURITY_APPS.UIAdressen)
         'Lizenz pruefen
-        If Security.Lizenzpruefung(_man, UIEnum.SECURITY_APPS.UIAdressen) = False Then
+        If Security.Lizenzpruefung(_man, UIEnum.SECURITY_APPS.UIAdressen, Nothing, False, Nothing) = False Then
             Errors.AppendError(5201, String.Format(My.Resources.Resources.errCheckLicenseFailed, myAppName))
             Return False
 

@@ -95,6 +95,8 @@ namespace Renlarex.OfficeLine.Engine
 
         public short Id { get; }
         public GenericDevice MainDevice { get; }
+        /// <summary>The device as 124 names it (the main device).</summary>
+        public GenericDevice PrimaryDevice => MainDevice;
         public GenericDevice GlobalDevice => MainDevice;
         public MultiUserServiceMain MultiUserServiceMain { get; }
         /// <summary>The ERP's module licences of the company (none here: no option is licensed).</summary>

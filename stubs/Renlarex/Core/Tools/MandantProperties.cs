@@ -75,6 +75,9 @@ namespace Renlarex.Core.Tools
         /// <summary>The company's language (property 59020); without a row, "D".</summary>
         public string Sprache => ConversionHelper.ToString(_manager.GetValue(IdSprache) ?? "D");
         public const int IdBenutzernameBuchungenWarenwirtschaft = 59021;
+        public const int IdLaenderkennzeichen = 59022;
+        /// <summary>The company's country code (property 59022); without a row, "D".</summary>
+        public string Laenderkennzeichen => ConversionHelper.ToString(_manager.GetValue(IdLaenderkennzeichen) ?? "D");
         /// <summary>The user name under which merchandise postings are booked (default: the session's user).</summary>
         public string BenutzernameBuchungenWarenwirtschaft => _manager.GetValue(IdBenutzernameBuchungenWarenwirtschaft)?.ToString() ?? "sa";
 

@@ -22,8 +22,65 @@ namespace Renlarex.OfficeLine.Data.Entities
         /// <summary>The change state the caller gives the item (101).</summary>
         public EntityDataState State { get; set; }
 
-        /// <summary>The values of every column of the row the item was read from, by column name.</summary>
-        public IDictionary<string, object> Container { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        private EntityContainer _container;
+
+        /// <summary>The values of every column of the row the item was read from, by column name. A value set through it also
+        /// sets the item's property (or user field) of that name; a container given to the item (a copy of another item's)
+        /// sets each of its values so (124).</summary>
+        public EntityContainer Container
+        {
+            get => _container ?? (_container = new EntityContainer(this));
+            set
+            {
+                _container = new EntityContainer(this);
+                if (value != null) foreach (var kv in value) _container[kv.Key] = kv.Value;
+            }
+        }
+
+        /// <summary>Whether the item was created or changed since it was read or saved.</summary>
+        public bool IsDirty() => State != EntityDataState.Unchanged;
+        /// <summary>The same for the item (the stand-in keeps no related items that could be dirty on their own).</summary>
+        public bool IsDirty(bool includeRelated) => IsDirty();
+
+        /// <summary>Save that reports a failure in its result instead of throwing.</summary>
+        public DataAccessResult TrySave()
+        {
+            try
+            {
+                Save();
+                State = EntityDataState.Unchanged;
+                return new DataAccessResult { ItemsAffected = 1, IsSucceeded = true };
+            }
+            catch (Exception e)
+            {
+                return new DataAccessResult { ReasonForFailure = DataAccessReasonForFailure.Unexpected, ExceptionOccurred = e };
+            }
+        }
+
+        internal void SetColumn(string name, object value)
+        {
+            var prop = Columns(GetType()).FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
+            if (prop == null)
+            {
+                var field = UserDefinedFields[name];
+                if (field != null) field.Value = value;
+            }
+            else if (value == null || value is DBNull)
+            {
+                if (!prop.PropertyType.IsValueType || Nullable.GetUnderlyingType(prop.PropertyType) != null) prop.SetValue(this, null);
+            }
+            else
+            {
+                var type = Nullable.GetUnderlyingType(prop.PropertyType) ?? prop.PropertyType;
+                prop.SetValue(this, type == typeof(DateTime) ? Renlarex.Core.Tools.ConversionHelper.ToDateTime(value)
+                                  : type == typeof(bool) ? Renlarex.Core.Tools.ConversionHelper.ToBoolean(value)
+                                  : type.IsEnum ? Enum.ToObject(type, value)
+                                  : Convert.ChangeType(value, type, CultureInfo.InvariantCulture));
+            }
+            if (State == EntityDataState.Unchanged && !_loading) State = EntityDataState.Modified;
+        }
+
+        private bool _loading;
 
         internal void Attach(GenericDevice device, string table, string[] keys)
         {
@@ -48,6 +105,12 @@ namespace Renlarex.OfficeLine.Data.Entities
         /// <summary>Fills the item from the current row: each property from the column of its name, USER_ columns as
         /// user-defined fields.</summary>
         internal void Load(IDataRecord r)
+        {
+            _loading = true;
+            try { LoadRow(r); } finally { _loading = false; }
+        }
+
+        private void LoadRow(IDataRecord r)
         {
             var props = Columns(GetType()).ToDictionary(p => p.Name, StringComparer.OrdinalIgnoreCase);
             for (int i = 0; i < r.FieldCount; i++)

@@ -1,4 +1,5 @@
 // Stand-in for the Renlarex host: an address, a row of ELBELORAdressen (Renlarex.OfficeLine.Data.Entities.Main.AdressenItem).
+using System;
 using Renlarex.OfficeLine.Data.Entities;
 
 namespace Renlarex.OfficeLine.Data.Entities.Main
@@ -24,5 +25,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Matchcode { get; set; }
         public string EMail { get; set; }
         public string EMailValue => EMail ?? string.Empty;
+        public short? Kategorie { get; set; }
+        public DateTime? Erstkontakt { get; set; }
+        public string PostOrt { get; set; }
     }
 }

@@ -102,6 +102,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
                 prop.SetValue(item, Convert.ChangeType(keyValues[i], type, CultureInfo.InvariantCulture));
             }
             (item as EntityItem)?.Attach(_device, _table, _keys);
+            if (item is EntityItem created) created.State = EntityDataState.New;
             return item;
         }
 

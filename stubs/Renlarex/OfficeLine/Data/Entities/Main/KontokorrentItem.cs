@@ -6,6 +6,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
     public class KontokorrentItem : EntityItem
     {
         public string Kto { get; set; }
+        public short? KtoTyp { get; set; }
+        /// <summary>The account's collective-account setting (124).</summary>
+        public short? Sammelkto { get; set; }
         public short Mandant { get; set; }
         public string Matchcode { get; set; }
         public int? Adresse { get; set; }
