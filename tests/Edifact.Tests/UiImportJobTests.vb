@@ -110,4 +110,17 @@ Public Class UiImportJobTests
         Assert.Contains("Die Lizenzprüfung für Universalimport-Absatzplanung ist fehlgeschlagen.", out)
     End Sub
 
+    ' VUI-08: the address import (addresses mode, definition ART) is started as the runner does; it stops at the licence
+    ' check of the address import, nothing is imported.
+    <Fact>
+    Public Sub AdressImport_StopsAtLicence_Run()
+        Dim out = Runner(NewUiFile(), "--plugin", Path.Combine(Bin, "belnetor.OfficeLine.Wawi.UI.Adressen.dll"),
+                         "invoke", "belnetor.OfficeLine.Wawi.UI.Adressen.BusinessLogic.AdressImporter.new", "--then", "$1.Initialize", "UiAdressImportModeAdressen",
+                         "--then", "belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic.UiImportDefinition.new", "--then", "$3.Initialize", "SECURITY_APP_UI_ADRESSEN",
+                         "--then", "$3.Load", "ART", "--then", "$1.ImportAdressen", "$3", "--then", "$1.Errors")
+        Assert.Contains("$2 $1.Initialize = True", out)
+        Assert.Contains("$6 $1.ImportAdressen = False", out)
+        Assert.Contains("Die Lizenzprüfung für Universalimport-Adressen ist fehlgeschlagen.", out)
+    End Sub
+
 End Class
