@@ -52,6 +52,8 @@ namespace belnetor.Shared.FromSage
         Versand = Lagermenge,
         BasisMenge = Basismenge,
         UZ = Lagermenge,
+        // name of the production completion check (084): a feedback's quantity, entered in the stock unit
+        InMengeneinheit = Lagermenge,
         // names of the labelling (090): the trade unit of a shipping unit counts in the stock unit
         BasisEinheit = Basismenge,
         VerkaufsEinheit = Verkaufsmenge,
