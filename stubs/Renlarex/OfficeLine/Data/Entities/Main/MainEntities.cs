@@ -27,6 +27,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             EKBelegarten = new EKBelegartenTable(device);
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
+            BankverbindungenD = new EntityTable<BankverbindungenDItem>(device, "ELBELORBankverbindungenD", "ID", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
             // the key order of the host's GetItem: purchase (Mandant, VorID), sales (VorID, Mandant) (074)
             EKVorgaenge = new EntityTable<EKVorgaengeItem>(device, "KHKEKVorgaenge", "Mandant", "VorID");
@@ -74,6 +75,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<IVBelegeItem> IVBelege { get; }
         public IVBelegePositionenRepository IVBelegePositionen { get; }
         public EntityTable<LagerplaetzeItem> Lagerplaetze { get; }
+        public EntityTable<BankverbindungenDItem> BankverbindungenD { get; }
         public EntityTable<ArtikelItem> Artikel { get; }
         public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
         public EntityTable<LagerorteItem> Lagerorte { get; }
