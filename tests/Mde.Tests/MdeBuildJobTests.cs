@@ -77,5 +77,28 @@ namespace Mde.Tests
                 Assert.True(handler.Entry(ctx2));
             }
         }
+    
+        // MDE-11: securing the capture users (what GARRITIX AfterOpenMandant calls): a plain password is stored encrypted
+        // once per company (flag in USysSetup); the second run leaves the users alone.
+        [Fact]
+        public void EncryptMdeUser_OncePerCompany()
+        {
+            // the deployment's own TripleDES key and IV (environment); any key will do for the test
+            Environment.SetEnvironmentVariable("BELNETOR_TRIPLEDES_KEY", Convert.ToBase64String(new byte[24] { 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16, 17, 18, 19, 20, 21, 22, 23, 24 }));
+            Environment.SetEnvironmentVariable("BELNETOR_TRIPLEDES_IV", Convert.ToBase64String(new byte[8] { 8, 7, 6, 5, 4, 3, 2, 1 }));
+            using (var man = MdeDatabase.Open())
+            {
+                MdeDatabase.Scalar(man, "UPDATE abaMdeUser SET Password = 'klartext' WHERE UserName = 'mde1'");
+                belnetor.Sage100.Wawi.Mde.Helpers.SecurityHelper.EncryptMdeUser(man);
+                var passwort = (string)MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'");
+                Assert.NotEqual("klartext", passwort);
+                Assert.Equal("klartext", belnetor.Shared.Encryption.TrippleDESCSP.DecryptText(passwort));
+                Assert.Equal("1", MdeDatabase.Scalar(man, "SELECT Value FROM USysSetup WHERE Token = 'MDE' AND Property = 'PasswortEncryptionDone'"));
+
+                MdeDatabase.Scalar(man, "UPDATE abaMdeUser SET Password = 'neu' WHERE UserName = 'mde1'");
+                belnetor.Sage100.Wawi.Mde.Helpers.SecurityHelper.EncryptMdeUser(man);
+                Assert.Equal(passwort, MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'"));
+            }
+        }
     }
 }
