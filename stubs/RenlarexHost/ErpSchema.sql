@@ -3126,3 +3126,6 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 074 (MDE): the carrier user field of a sales document, stamped from the shipping method before save
+ALTER TABLE ELBELORVKBelege ADD USER_Spedition varchar(255) NULL
+GO

@@ -100,5 +100,26 @@ namespace Mde.Tests
                 Assert.Equal(passwort, MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'"));
             }
         }
+    
+        // MDE-12: before a sales document is saved (GARRITIX 15/63) the carrier of its shipping method is stamped into
+        // USER_Spedition; a carrier already set stays.
+        [Fact]
+        public void GarritixBelegBeforeSave_StampsCarrier()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                MdeDatabase.Scalar(man, "INSERT INTO abaVersandarten (Mandant, Versandart, Versender) VALUES (1, 'PAKET', 'DHL')");
+                MdeDatabase.Scalar(man, "INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Versand) VALUES (1, 9101, 'VLS', 'PAKET'), (1, 9102, 'VLS', 'PAKET')");
+                MdeDatabase.Scalar(man, "UPDATE ELBELORVKBelege SET USER_Spedition = 'UPS' WHERE BelID = 9102");
+                var handler = new belnetor.Sage100.Wawi.Mde.GARRITIX.GarritixHandler();
+                foreach (var (belId, spedition) in new[] { (9101, "DHL"), (9102, "UPS") })
+                {
+                    var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
+                    Assert.True(beleg.Load(belId));
+                    Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegBeforeSave(man, (GarritixDefinitionManager.GarritixListId)15, beleg)));
+                    Assert.Equal(spedition, beleg.UserProperties["USER_Spedition"].Value);
+                }
+            }
+        }
     }
 }

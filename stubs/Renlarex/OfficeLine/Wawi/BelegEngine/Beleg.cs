@@ -294,6 +294,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 A2Land = Get(r, "A2Land", string.Empty);
                 Besteuerung = Get<short>(r, "Besteuerung");
                 Fusstext = Get(r, "Fusstext", string.Empty);
+                Versand = Get(r, "Versand", string.Empty);
                 for (int i = 0; i < r.FieldCount; i++)
                     if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
                         UserProperty[r.GetName(i)] = r.IsDBNull(i) ? null : r.GetValue(i);
