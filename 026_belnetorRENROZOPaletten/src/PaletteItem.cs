@@ -33,6 +33,11 @@ namespace belnetor.RENROZO.Paletten
         public bool IstInBestand { get; set; }
         public bool IstScanVerarbeitet { get; set; }
         public bool IstVerarbeitet2Fertigmeldung { get; set; }
+        // columns of abaPaletten the applicator import (094) sets
+        public int? SchichtID { get; set; }
+        public string RFID { get; set; }
+        public bool IstAnbruchPalette { get; set; }
+        public string Langtext { get; set; }
         public bool Aktiv { get; set; } = true;
         public bool IstGeloescht { get; set; }
         public decimal? Nettogewicht { get; set; }
@@ -93,6 +98,9 @@ namespace belnetor.RENROZO.Paletten
 
         [SqlIgnoreProperty]
         public LadungstraegerCollection LadungstraegerCol { get; set; } = new LadungstraegerCollection();
+        /// <summary>The pallet's load carrier (not a layer separator), or null.</summary>
+        [SqlIgnoreProperty]
+        public LadungstraegerItem Ladungstraeger => LadungstraegerCol.FirstOrDefault(lt => lt.Typ == Ladungstraegertyp.Ladungstraeger);
 
         [SqlIgnoreProperty]
         public string CollectionKey => GetCollectionKey(Versandeinheit, Belegjahr);

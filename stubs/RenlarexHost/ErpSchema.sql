@@ -3126,6 +3126,77 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 101 102 128 Verfuegbarkeit: production planning stacks and their lines, the demand causers of planning stack lines
+CREATE TABLE ELBELORPpsDispoStapel (
+    Mandant smallint NOT NULL,
+    Stapelkennung varchar(255) NOT NULL,
+    Dispowoche int NULL,
+    Dispotermin datetime NULL,
+    Terminierung smallint NULL,
+    MindestmengeCheck smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Stapelkennung)
+)
+GO
+CREATE TABLE ELBELORPpsDispoStapelPositionen (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Stapelkennung varchar(255) NULL,
+    Dispowoche int NULL,
+    Dispotermin datetime NULL,
+    Starttermin datetime NULL,
+    Startwoche int NULL,
+    Endtermin datetime NULL,
+    Endwoche int NULL,
+    Terminierung smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Matchcode varchar(255) NULL,
+    Variante varchar(255) NULL,
+    Bedarfsmenge decimal(19,6) NULL,
+    Fertigungsmenge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORDispoStapelPositionenVerursacher (
+    Mandant smallint NOT NULL,
+    Verursachertyp smallint NOT NULL,
+    DispoPosID int NOT NULL,
+    DispoPosTyp smallint NOT NULL,
+    VerursacherID int NOT NULL,
+    VerursacherSubID int NOT NULL,
+    ReferenzID int NULL,
+    MengeBasis decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, Verursachertyp, DispoPosID, DispoPosTyp, VerursacherID, VerursacherSubID)
+)
+GO
+-- 037 042 (reservation info of a sales position): the bill-of-materials kind of a sales document position
+ALTER TABLE ELBELORVKBelegePositionen ADD Stuecklistentyp smallint NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD BelPosID int NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD AuspraegungID int NULL
+GO
+-- 053 (Disposition RealTimeData): the AppDesigner's screen parts (metadata provider); details of a package name it in MasterName
+CREATE TABLE USysRtdParts (
+    Name varchar(255) NOT NULL,
+    FullName varchar(255) NULL,
+    PartType smallint NOT NULL,
+    Title varchar(255) NULL,
+    KeyValue varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    PackageId varchar(255) NULL,
+    MasterName varchar(255) NULL
+)
+GO
+-- 052 053 (disposition production orders): the location a production order is planned for
+ALTER TABLE ELBELORPpsFaBelege ADD USER_Standort varchar(255) NULL
+GO
+-- 052 053 (disposition sales documents, stock documents screen): the location of a sales document
+ALTER TABLE ELBELORVKBelege ADD USER_Standort varchar(255) NULL
+GO
 -- 074 (MDE): the carrier user field of a sales document, stamped from the shipping method before save
 ALTER TABLE ELBELORVKBelege ADD USER_Spedition varchar(255) NULL
 GO

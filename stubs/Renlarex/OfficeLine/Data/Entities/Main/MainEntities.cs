@@ -46,6 +46,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
             PpsFaBelegeAGPositionen = new EntityTable<PpsFaBelegeAGPositionenItem>(device, "ELBELORPpsFaBelegeAGPositionen", "BelAGPosID", "Mandant");
             PpsArbeitsgaenge = new EntityTable<PpsArbeitsgaengeItem>(device, "ELBELORPpsArbeitsgaenge", "Arbeitsgangnummer", "Mandant");
+            PpsArbeitsplaetze = new EntityTable<PpsArbeitsplaetzeItem>(device, "ELBELORPpsArbeitsplaetze", "Arbeitsplatznummer", "Mandant");
             PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
             Chargen = new PpsRessourcenTable<ChargenItem, ChargenSet>(device, "ELBELORChargen", "Mandant", "Artikel", "AuspraegungID", "Charge");
             PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
@@ -58,6 +59,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             AdressenBelegartenEMailZuordnung = new EntityTable<AdressenBelegartenEMailZuordnungItem>(device, "ELBELORAdressenBelegartenEMailZuordnung", "Mandant", "ID");
             Gruppen = new GruppenTable(device);
             EmailTexte = new EntityTable<EmailTexteItem>(device, "ELBELOREmailTexte", "Benutzer", "Sprache", "Belegart", "Mandant");
+            // 101
+            PpsDispostapel = new EntityTable<PpsDispostapelItem>(device, "ELBELORPpsDispoStapel", "Stapelkennung", "Mandant");
+            PpsDispostapelPositionen = new EntityTable<PpsDispostapelPositionenItem>(device, "ELBELORPpsDispoStapelPositionen", "ID", "Mandant");
+            DispostapelPositionenVerursacher = new PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet>(device, "ELBELORDispoStapelPositionenVerursacher", "Verursachertyp", "DispoPosID", "DispoPosTyp", "VerursacherID", "VerursacherSubID", "Mandant");
+            EKBelegePositionenBedarfVerursacher = new PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet>(device, "ELBELOREKBelegePositionenBedarfVerursacher", "Mandant", "BelPosID", "VerursacherID", "Verursachertyp");
+            PpsFaBelegeBedarfVerursacher = new PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet>(device, "ELBELORPpsFaBelegeBedarfVerursacher", "Mandant", "BelID");
+            VKVorgaengePositionen = new EntityTable<VKVorgaengePositionenItem>(device, "ELBELORVKVorgaengePositionen", "VorPosID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
@@ -93,6 +101,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<PpsFaBelegePositionenItem> PpsFaBelegePositionen { get; }
         public EntityTable<PpsFaBelegeAGPositionenItem> PpsFaBelegeAGPositionen { get; }
         public EntityTable<PpsArbeitsgaengeItem> PpsArbeitsgaenge { get; }
+        public EntityTable<PpsArbeitsplaetzeItem> PpsArbeitsplaetze { get; }
         public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
@@ -108,6 +117,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<AdressenBelegartenEMailZuordnungItem> AdressenBelegartenEMailZuordnung { get; }
         public EntityTable<EmailTexteItem> EmailTexte { get; }
         public GruppenTable Gruppen { get; }
+        public EntityTable<PpsDispostapelItem> PpsDispostapel { get; }
+        public EntityTable<PpsDispostapelPositionenItem> PpsDispostapelPositionen { get; }
+        public PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet> DispostapelPositionenVerursacher { get; }
+        public PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet> EKBelegePositionenBedarfVerursacher { get; }
+        public PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet> PpsFaBelegeBedarfVerursacher { get; }
+        public EntityTable<VKVorgaengePositionenItem> VKVorgaengePositionen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
     }
 }
