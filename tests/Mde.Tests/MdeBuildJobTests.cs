@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using belnetor.Mde;
 using belnetor.Sage100.Wawi.Mde.Builders;
 using Renlarex.OfficeLine.Engine;
@@ -120,6 +121,30 @@ namespace Mde.Tests
                     Assert.Equal(spedition, beleg.UserProperties["USER_Spedition"].Value);
                 }
             }
+        }
+    
+        // MDE-20: the captured goods receipt is printed with the MDE document report on the purchase printer of its
+        // workstation (AP1: EK-AP1, before the user's EK-Drucker), as the builders' protocol print does.
+        [Fact]
+        public void PrintMdeBeleg_PrintsOnUsersPurchasePrinter()
+        {
+            var dir = Path.Combine(Path.GetTempPath(), "mde-print-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(dir);
+            Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", dir);
+            try
+            {
+                using (var man = MdeDatabase.Open())
+                {
+                    var beleg = MdeBelegeData.Get(man.MainDevice.RealConnection, null, 1, 7, "MDE01", Wareneingang, TableMode.Standard);
+                    Assert.True(belnetor.Sage100.Wawi.Mde.Print.BelegPrintFunctions.PrintMdeBeleg(man, beleg, null, false, false));
+                    var printed = Directory.GetFiles(dir);
+                    Assert.Single(printed);
+                    var text = File.ReadAllText(printed[0]);
+                    Assert.Contains("Printer: EK-AP1", text);
+                    Assert.Contains("rptMdeBeleg.100000023.MDE", text);
+                }
+            }
+            finally { Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", null); }
         }
     }
 }
