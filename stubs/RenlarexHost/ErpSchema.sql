@@ -3242,3 +3242,6 @@ CREATE TABLE ELBELORBankverbindungenD (
     PRIMARY KEY (ID, Mandant)
 )
 GO
+-- 074 (MDE): the carrier user field of a sales document, stamped from the shipping method before save
+ALTER TABLE ELBELORVKBelege ADD USER_Spedition varchar(255) NULL
+GO
