@@ -1,7 +1,6 @@
 using belnetor.RENROZO.Chargen;
 using belnetor.Sage100.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Common;
 using belnetor.Shared.Data;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;

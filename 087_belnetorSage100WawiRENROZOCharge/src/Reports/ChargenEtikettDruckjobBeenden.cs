@@ -3,6 +3,7 @@ using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 using Renlarex.OfficeLine.Shared.RealTimeData;
 using Renlarex.Shared.RealTimeData.Common;
+using Renlarex.Shared.RealTimeData.Core;
 using Renlarex.ApplicationServer.OfficeLine;
 using Renlarex.Core.Tools;
 using belnetor.RENROZO;

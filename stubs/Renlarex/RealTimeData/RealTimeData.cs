@@ -129,7 +129,8 @@ namespace Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess
 
         protected virtual void Prepare() { }
 
-        protected abstract NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage);
+        /// <summary>A macro that overrides only Prepare (087's PrepareChargenBericht) runs this: the parameters come back as given.</summary>
+        protected virtual NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage) { return parameters; }
 
         /// <summary>The host's start of the macro: Prepare, then Execute with the parameters.</summary>
         public NamedParameters Run(Mandant mandant, NamedParameters parameters, out bool cancel, out string cancelMessage)

@@ -5,7 +5,6 @@ using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Base;
 using belnetor.Sage100.RealTimeData.Helper;
-using belnetor.Sage100.RealTimeData.Helper.Proxy;
 using DataContainerHelper = belnetor.Sage100.RealTimeData.Helper.DataContainerHelper;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 using belnetor.RENROZO.Chargen;
@@ -15,8 +14,7 @@ using Renlarex.OfficeLine.Wawi.BLBase;
 using Renlarex.OfficeLine.Shared;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Charge;
-using belnetor.RENROZO.Chargen.ChargenAnalysenEnum;
-using belnetor.Sage100.Wawi.RENROZO.RealTimeData.ItemValueFunctions;
+using static belnetor.RENROZO.Chargen.ChargenAnalysenEnum;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Charge
 {

@@ -1,7 +1,5 @@
-using belnetor.RENROZO.Chargen.Entities;
 using belnetor.Sage100.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Charge;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Common;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;

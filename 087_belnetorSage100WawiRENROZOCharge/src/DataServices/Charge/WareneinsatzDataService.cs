@@ -1,9 +1,5 @@
-using belnetor.Sage100.Integration.Commands.ToolsPool;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Errorhandling;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Error.Message;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Properties;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Inventur;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Charge;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper;
 using Renlarex.Core.Data;
@@ -15,9 +11,6 @@ using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 using System;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.BelnetorSQL;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Inventur.Specifications;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Report;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataServices.Charge
 {

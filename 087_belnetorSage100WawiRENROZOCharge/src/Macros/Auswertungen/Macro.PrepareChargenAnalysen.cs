@@ -1,9 +1,6 @@
-using belnetor.Sage100.Integration.Commands.ToolsPool;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Errorhandling;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Properties;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper;
-using belnetor.Shared.Data.SQL;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;

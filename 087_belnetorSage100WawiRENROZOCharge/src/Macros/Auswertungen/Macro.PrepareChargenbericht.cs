@@ -1,7 +1,5 @@
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Errorhandling;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper;
-using belnetor.Shared.Data.SQL;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.OfficeLine.Wawi.Reports.Types.Rechnung;

@@ -1,4 +1,3 @@
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Errorhandling;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Wareneinsatz;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;

@@ -1,14 +1,9 @@
-using belnetor.RENROZO.Error.Types;
-using belnetor.Sage100.Integration.Commands.ToolsPool;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.Error.Message;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Charge;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge.Complex;
-using belnetor.Shared.Data.SQL;
 using Renlarex.Core.Tools;
 using Renlarex.Core.Transform;
 using Renlarex.OfficeLine.Shared;
