@@ -15,9 +15,9 @@ namespace belnetor.RENROZO
         Gesperrt = Sperren,
         Sperrgrund = Sperren,
         Sonderfreigabe = 3,
-        FreigabeAufheben = 4,
-        SonderfreigabeAufheben = 5,
-        SonderfreigeBeprobt = 6,
+        FreigabeAufheben = SperreRuecknahme, // 093 lifts one lock reason so
+        SonderfreigabeAufheben = SonderfreigabeRuecknahme, // 093 withdraws one special release so
+        SonderfreigeBeprobt = Sonderfreigabe, // 093 names the special release so (025 books it under Sonderfreigabe)
         Unbeprobt = 7,
         Neu = 8,
         nichtGeprueft = Neu,
