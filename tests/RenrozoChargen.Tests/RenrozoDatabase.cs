@@ -17,7 +17,7 @@ namespace RenrozoChargen.Tests
     /// as -1).</summary>
     public static class RenrozoDatabase
     {
-        private static readonly string[] Seeds = { "rnz-userfields.sql", "rnz-seed.sql", "rnzc-seed.sql" };
+        private static readonly string[] Seeds = { "rnz-userfields.sql", "rnz-seed.sql", "rnzc-seed.sql", "rnzc-analysen-seed.sql" };
 
         private static readonly Lazy<string> Template = new Lazy<string>(() =>
         {
