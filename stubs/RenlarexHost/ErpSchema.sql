@@ -3144,3 +3144,6 @@ GO
 -- 052 053 (disposition sales documents, stock documents screen): the location of a sales document
 ALTER TABLE ELBELORVKBelege ADD USER_Standort varchar(255) NULL
 GO
+-- 052 053 (sales-plan growth recalculation): the plan position's second quantity
+ALTER TABLE ELBELORArtikelplanungPositionen ADD MengeBasis1 decimal(19,6) NULL
+GO

@@ -90,5 +90,40 @@ namespace Disposition.Tests
                 Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Artikelnummer = 'D-200'"));
             }
         }
+
+        // DISPO-07: the sales plan's months from the start date on are recalculated as the same month of the year before
+        // times the growth factor (052 AbsatzplanManager, macro AbsatzplanCalculate); earlier months stay.
+        [Fact]
+        public void AbsatzplanCalculate_GrowthOnLastYear()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "AbsatzplanCalculate", out var cancel, out var msg, "pPlanID=71", "pPlannummer=P-BROT", "pWachstumsfaktor=1.1", "pDatumBeginn=2027-01-01");
+                Assert.False(cancel, msg);
+                var rows = man.MainDevice.RealConnection().Query("select PlanPosID, MengeBasis0, MengeBasis1 from ELBELORArtikelplanungPositionen where PlanID = 71 order by PlanPosID").ToList();
+                Assert.Equal(new[] { 200m, 180m, 220m, 198m }, rows.Select(r => (decimal)Convert.ToDecimal(r.MengeBasis0)).ToArray());
+                Assert.Equal(0m, Convert.ToDecimal(rows[2].MengeBasis1));
+            }
+        }
+
+        // DISPO-08: editing a user's planning row: the purchase recalculation of 200 kg in sacks (052 DispoCalculator,
+        // macro DispoArtikelStatBenutzerCalculate) gives the prices per unit and the total of 8 sacks; "set to order"
+        // copies the proposal into the quantity to order (macro DispoArtikelStatBenutzerDisponierenSetzen).
+        [Fact]
+        public void DispoArtikelStatBenutzer_CalculateAndSetDisponieren()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "DispoArtikelStatBenutzerCalculate", out var cancel, out var msg, "_RecordId=1", "_Benutzer=sa", "_Disponieren=200", "_Bereich=EK", "_Field=DisponierenEKME");
+                Assert.False(cancel, msg);
+                Assert.Equal(0.5m, decimal.Parse(result.TryGetItem("_EinzelpreisBasisME").Value, System.Globalization.CultureInfo.InvariantCulture));
+                Assert.Equal(100m, decimal.Parse(result.TryGetItem("_Gesamtpreis").Value, System.Globalization.CultureInfo.InvariantCulture));
+                Assert.Equal(100m, decimal.Parse(result.TryGetItem("_SummeGesamtpreis").Value, System.Globalization.CultureInfo.InvariantCulture));
+
+                Macro(man, "DispoArtikelStatBenutzerDisponierenSetzen", out cancel, out msg, "_RecordId=1");
+                Assert.False(cancel, msg);
+                Assert.Equal(160m, man.MainDevice.RealConnection().QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where RecordId = 1"));
+            }
+        }
     }
 }

@@ -36,3 +36,28 @@ DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VVA'
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung) VALUES ('VVA', 'Auftragsbestätigung')
 GO
+-- DISPO-07: monthly sales plan P-BROT of the loaf: January and February 2026 sold 200 and 180, January and February 2027
+-- planned 50 and 60 (the calendar abaDisDatum numbers months yyyy0mm)
+DELETE FROM ELBELORArtikelplanung WHERE Mandant = 1 AND PlanID = 71
+GO
+INSERT INTO ELBELORArtikelplanung (Mandant, PlanID, Plannummer, Planart, PlanungStart, PlanungEnde, Matchcode, Intervallart, Aktiv) VALUES
+ (1, 71, 'P-BROT', 0, '2026-01-01', '2027-12-31', 'Brot', 3, -1)
+GO
+DELETE FROM ELBELORArtikelplanungPositionen WHERE Mandant = 1 AND PlanID = 71
+GO
+INSERT INTO ELBELORArtikelplanungPositionen (Mandant, PlanPosID, PlanID, Artikelnummer, AuspraegungID, Datum, MengeBasis0, MengeBasis1) VALUES
+ (1, 7101, 71, 'D-200', 0, '2026-01-05', 200, 0), (1, 7102, 71, 'D-200', 0, '2026-02-02', 180, 0),
+ (1, 7103, 71, 'D-200', 0, '2027-01-04', 50, 5), (1, 7104, 71, 'D-200', 0, '2027-02-01', 60, 6)
+GO
+DELETE FROM abaDisDatum WHERE Datum IN ('2026-01-05', '2026-02-02', '2027-01-04', '2027-02-01')
+GO
+INSERT INTO abaDisDatum (Datum, Monat, Week, Tagesnummer) VALUES
+ ('2026-01-05', 2026001, 202602, 1), ('2026-02-02', 2026002, 202606, 1), ('2027-01-04', 2027001, 202701, 1), ('2027-02-01', 2027002, 202705, 1)
+GO
+-- DISPO-08: the user sa's totals row of the cockpit
+DELETE FROM tabaDisArtikelStatistikBenutzer WHERE Mandant = 1
+GO
+INSERT INTO tabaDisArtikelStatistikBenutzer (Mandant, Standort, Benutzer, Gesamtpreis, GesamtGewicht, GesamtVolumen, IstGeaendert) VALUES (1, 'ohne', 'sa', 0, 0, 0, 0)
+GO
+UPDATE abaDisArtikelStatistikBenutzer SET Einkaufsmengeneinheit = 'Sack', Dispovorschlag = 160 WHERE Mandant = 1 AND Artikelnummer = 'D-100'
+GO
