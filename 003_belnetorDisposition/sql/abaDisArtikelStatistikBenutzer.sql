@@ -68,6 +68,10 @@ CREATE TABLE abaDisArtikelStatistikBenutzer (
     RAVUeberbuchbar smallint NULL,
     RAVEinzelpreis decimal(21,8) NULL,
     EinzelpreisEKME decimal(21,8) NULL,
-    IstGeaendert smallint NULL
+    IstGeaendert smallint NULL,
+    -- the demands the cockpit's "set to order" macros of 053 copy (emergency quantity, company holidays, Chinese New Year)
+    NotMenge decimal(21,8) NULL,
+    BedarfBetriebsferien decimal(21,8) NULL,
+    BedarfCnyPeriode decimal(21,8) NULL
 )
 GO

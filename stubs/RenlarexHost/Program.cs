@@ -176,7 +176,8 @@ namespace RenlarexHost
 
         private static int RunMacro(Mandant man, List<Assembly> assemblies, List<string> args)
         {
-            var type = Find(assemblies, typeof(MacroProcessBase)).FirstOrDefault(t => string.Equals(MacroName(t), args[0], StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase))
+            // a macro class of that name first (several classes may report the same macro name)
+            var type = Find(assemblies, typeof(MacroProcessBase)).OrderBy(t => string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase) ? 0 : 1).FirstOrDefault(t => string.Equals(MacroName(t), args[0], StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase))
                        ?? throw new ArgumentException("no macro " + args[0]);
             var prms = new NamedParameters();
             prms.AddRange(Pairs(args.Skip(1)).Select(kv => new NamedParameter(kv.Key, kv.Value)));

@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using belnetor.Sage100.Integration.Data;
 using Dapper;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
@@ -123,6 +124,101 @@ namespace Disposition.Tests
                 Macro(man, "DispoArtikelStatBenutzerDisponierenSetzen", out cancel, out msg, "_RecordId=1");
                 Assert.False(cancel, msg);
                 Assert.Equal(160m, man.MainDevice.RealConnection().QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where RecordId = 1"));
+            }
+        }
+
+        // DISPO-09: "emergency quantity to order" puts the row's emergency demand, rounded up to whole packs, into the
+        // proposal and the quantity to order (macro DispoSetDisponierenNotMenge); the company's planning setting is read
+        // back by number (macro class DispoGetMandantProperty).
+        [Fact]
+        public void DispoSetDisponierenNotMenge_AndMandantProperty()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "DispoSetDisponierenNotMenge", out var cancel, out var msg, "_Benutzer=sa");
+                Assert.False(cancel, msg);
+                var row = man.MainDevice.RealConnection().QuerySingle("select DispoBedarf, Dispovorschlag, Disponieren, DisponierenEKME from abaDisArtikelStatistikBenutzer where RecordId = 1");
+                Assert.Equal(60m, Convert.ToDecimal(row.DispoBedarf));
+                Assert.Equal(100m, Convert.ToDecimal(row.Disponieren));     // 60 kg up to packs of 50
+                Assert.Equal(4m, Convert.ToDecimal(row.DisponierenEKME));   // sacks of 25 kg
+
+                var result = Macro(man, "DispoGetMandantProperty", out cancel, out msg, "_Eigenschaft=250200527", "_Wert=");
+                Assert.False(cancel, msg);
+                Assert.Equal("EBB", result.TryGetItem("_Wert").Value);
+            }
+        }
+
+        // DISPO-10: the library call copies the emergency quantity of each row of the screen's purchase list into the
+        // quantity to order and its purchase units (AppLibrary DispoNotMengeBedarfToDisponieren).
+        [Fact]
+        public void NotMengeBedarfToDisponieren_CopiesIntoScreenRows()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var row = new DataContainer();
+                row.Fill("Disponieren", 0m); row.Fill("NotMenge", 60m); row.Fill("UmrechnungsfaktorEK", 25m);
+                var data = new DataContainer();
+                data.SetChild(new DataContainerSet { row }, "DispoArtikelEK");
+                var call = new belnetor.Sage100.Wawi.Disposition.RealTimeData.AppLibraryCalls.DispoNotMengeBedarfToDisponieren();
+                Assert.Equal(string.Empty, call.Run(man, "NotMengeBedarfToDisponieren", data));
+                Assert.Equal(60m, Convert.ToDecimal(row["Disponieren"]));
+                Assert.Equal(2.4m, Convert.ToDecimal(row["DisponierenEKME"]));
+            }
+        }
+
+        // DISPO-11: restarting the data preparation runs the planning model (003 DisModel) under the company's semaphore
+        // and stops at its own bulk-copy check; the last-run check reports when no preparation has finished, and how
+        // old the last one is.
+        [Fact]
+        public void DispoJobRestart_StopsAtBulkCopy_LastRunChecked()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "DispoJobRestart", out var cancel, out var msg);
+                Assert.True(cancel);
+                Assert.Equal("Only SqlConnection Supported", msg);
+
+                Macro(man, "DispoArtikelCheckLetzteAusfuehrungsZeit", out cancel, out msg);
+                Assert.Equal("Es wurde noch keine Datenaktualisierung gestartet.", msg);
+
+                man.MainDevice.RealConnection().Execute("insert into abaDisAusfuerungsZeiten (Mandant, Bezeichnung, StartZeit, EndeZeit) values (1, 'DisModel.Execute', @s, @e)",
+                    new { s = DateTime.Now.AddDays(-2).AddHours(-3), e = DateTime.Now.AddDays(-2).AddHours(-2) });
+                Macro(man, "DispoArtikelCheckLetzteAusfuehrungsZeit", out cancel, out msg);
+                Assert.StartsWith("Die letzte Datenaktualisierung ist älter als 2 Tage und 2 Stunden", msg);
+            }
+        }
+
+        // DISPO-12: splitting a planning row: the form opens with the row's 130 kg as one position (data service
+        // BelegAufteilenDataService, OpenForm); split into 80 kg on 20 Jan and 50 kg on 3 Feb with a document per date,
+        // Execute makes two purchase orders (052 BestellungBuildEngine) and the row is done.
+        [Fact]
+        public void BelegAufteilen_SplitsIntoTwoPurchaseOrders()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "BelegAufteilen", out var cancel, out var msg, "_RecordId=1");
+                Assert.False(cancel, msg);
+                var ds = new belnetor.Sage100.Wawi.Disposition.RealTimeData.Dataservice.BelegAufteilenDataService();
+                ds.Initialize(man);
+                var data = new DataContainer();
+                data.Fill("RecordId", 1); data.Fill("Benutzer", "sa");
+                ds.Execute(new DataServiceExecuteRequest { MethodName = "OpenForm", Data = data });
+                Assert.Equal("L-100", data["Lieferant"]);
+                var pos = (DataContainerSet)data.GetChild("Positionen");
+                Assert.Equal(130m, Convert.ToDecimal(Assert.Single(pos)["MengeBasis"]));
+
+                var second = new DataContainer();
+                foreach (var f in pos[0].FieldEntries) second.Fill(f.Key, f.Value);
+                pos[0]["MengeBasis"] = 80m;
+                second["MengeBasis"] = 50m; second["Liefertermin"] = new DateTime(2027, 2, 3);
+                pos.Add(second);
+                data["Belegkennzeichen"] = "EBB"; data["Belegdatum"] = new DateTime(2027, 1, 13); data["Belegjahr"] = (short)2027;
+                data["Erfassungsart"] = (short)0; data["LieferterminModus"] = 0;
+                ds.Execute(new DataServiceExecuteRequest { MethodName = "Execute", Data = data });
+                Assert.Equal(2, Convert.ToInt32(data["AnzahlBelege"]));
+                var orders = man.MainDevice.RealConnection().Query("select b.Liefertermin, p.MengeBasis from KHKEKBelege b join KHKEKBelegePositionen p on p.BelID = b.BelID where p.Artikelnummer = 'D-100' order by b.Liefertermin").ToList();
+                Assert.Equal(new[] { 80m, 50m }, orders.Select(o => (decimal)Convert.ToDecimal(o.MengeBasis)).ToArray());
+                Assert.Equal(0m, man.MainDevice.RealConnection().QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where RecordId = 1"));
             }
         }
     }

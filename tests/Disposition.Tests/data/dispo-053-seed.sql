@@ -59,5 +59,15 @@ DELETE FROM tabaDisArtikelStatistikBenutzer WHERE Mandant = 1
 GO
 INSERT INTO tabaDisArtikelStatistikBenutzer (Mandant, Standort, Benutzer, Gesamtpreis, GesamtGewicht, GesamtVolumen, IstGeaendert) VALUES (1, 'ohne', 'sa', 0, 0, 0, 0)
 GO
-UPDATE abaDisArtikelStatistikBenutzer SET Einkaufsmengeneinheit = 'Sack', Dispovorschlag = 160 WHERE Mandant = 1 AND Artikelnummer = 'D-100'
+UPDATE abaDisArtikelStatistikBenutzer SET Einkaufsmengeneinheit = 'Sack', Dispovorschlag = 160, NotMenge = 60, GebindeBasisME = 50 WHERE Mandant = 1 AND Artikelnummer = 'D-100'
+GO
+-- DISPO-09/13: planning settings of the company (consider locations: no; purchase document kind EBB)
+DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft IN (250200516, 250200527) AND PartnerId = '*'
+GO
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Bezeichnung, Wert) VALUES (1, 250200516, 0, '*', 'StandortBeruecksichtigen', '0'), (1, 250200527, 0, '*', 'EKBelegKennzeichen', 'EBB')
+GO
+-- DISPO-12: earlier sessions drew connection ids up to 100 (the planning rows above are of connection 1)
+DELETE FROM USysTan WHERE Name = 'USysConnectionId'
+GO
+INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('USysConnectionId', 0, 100)
 GO
