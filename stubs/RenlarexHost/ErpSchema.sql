@@ -3147,3 +3147,11 @@ GO
 -- 052 053 (sales-plan growth recalculation): the plan position's second quantity
 ALTER TABLE ELBELORArtikelplanungPositionen ADD MengeBasis1 decimal(19,6) NULL
 GO
+-- 003 053 (disposition history): the storage location of a stock row
+ALTER TABLE ELBELORLagerplatzbestaende ADD Lagerkennung varchar(255) NULL
+GO
+-- 003 053 (disposition history): document kinds that count for the disposition
+ALTER TABLE ELBELOREKBelegarten ADD Disposition smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Disposition smallint NULL
+GO

@@ -221,5 +221,78 @@ namespace Disposition.Tests
                 Assert.Equal(0m, man.MainDevice.RealConnection().QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where RecordId = 1"));
             }
         }
+
+        // DISPO-13: the company's planning settings: the macro GrundlagenMandanteneinstellungen splits the bit value of
+        // the plan basis into its flags; the settings screen's data service reads the settings and saves a change, and
+        // refuses a save whose version stamp is not the stored one (Concurrency) without writing it.
+        [Fact]
+        public void Mandanteneinstellungen_BitsReadAndSaved()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "GrundlagenMandanteneinstellungen", out var cancel, out var msg, "_Methode=GetPlanermittlungAufBasisBits",
+                    "_PlanermittlungAufBasisBitsValue=11", "_PlanermittlungAufBasisBitAbsatzplanung=0", "_PlanermittlungAufBasisBitOffeneRV=0",
+                    "_PlanermittlungAufBasisBitOffeneAuftraege=0", "_PlanermittlungAufBasisBitOffeneAuftraegeAktion=0", "_PlanermittlungAufBasisBitFertigungsbedarf=0");
+                Assert.False(cancel, msg);
+                Assert.Equal(new[] { "1", "2", "0", "8", "0" }, new[] { "Absatzplanung", "OffeneRV", "OffeneAuftraege", "OffeneAuftraegeAktion", "Fertigungsbedarf" }
+                    .Select(n => result.TryGetItem("_PlanermittlungAufBasisBit" + n).Value).ToArray());
+
+                var ds = new belnetor.Sage100.Wawi.Disposition.RealTimeData.Dataservice.MandantenPropertyDataService();
+                ds.Initialize(man);
+                var data = ds.GetItem(new DataActionRequest { Key = "1" }).Data;
+                Assert.Equal("EBB", data["EKBelegKennzeichen"]);
+                data["EKBelegKennzeichen"] = "EBX";
+                Assert.Equal(DataActionResultStatus.Concurrency, ds.Update(new DataActionRequest<DataContainer> { Data = data, VersionStamp = "stale" }).Status);
+                var conn = man.MainDevice.RealConnection();
+                Assert.Equal("EBB", conn.QuerySingle<string>("select Wert from ELBELORMandanten where Eigenschaft = 250200527"));
+                Assert.Equal(DataActionResultStatus.Ok, ds.Update(new DataActionRequest<DataContainer> { Data = data, VersionStamp = data.VersionStamp }).Status);
+                Assert.Equal("EBX", conn.QuerySingle<string>("select Wert from ELBELORMandanten where Eigenschaft = 250200527"));
+            }
+        }
+
+        // DISPO-14: cockpit views: the detail parts of the cockpit package as rows (business process
+        // DisBenutzerEinstellungenUIDetailParts on the screen metadata), and the stock documents view enriched with the
+        // purchase document's kind and location, "ohne" for none (DisDispoBestandBelege).
+        [Fact]
+        public void CockpitViews_DetailPartsAndStockDocuments()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var parts = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisBenutzerEinstellungenUIDetailParts()
+                    .Run(man, new NamedParameters(), new RowSet(), null, new System.Collections.Generic.Dictionary<string, string> { ["MasterElementName"] = "DispoCockpit" });
+                Assert.Null(parts.ErrorMessage);
+                Assert.Equal(new[] { "frmArtikelInfo", "lstBestandBelege" }, parts.Select(r => (string)r["KeyValue"]).ToArray());
+                Assert.All(parts, r => Assert.Equal("DispoCockpit", r["MasterElement"]));
+
+                man.MainDevice.RealConnection().Execute("insert into ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, A0Empfaenger) values (1, 901, 'EBB', 901, '2027-01-10', 'L-100')");
+                var rows = new RowSet { Columns = { "BelID", "Belegart", "Standort" } };
+                var row = new Row(); row.Fill("BelID", 901); rows.Add(row);
+                var drill = new DrilldownInformation();
+                drill.Keys.ParentKey1 = new DrilldownKey { Value = "sa" }; drill.Keys.ParentKey2 = new DrilldownKey { Value = "1" }; drill.Keys.ParentKey4 = new DrilldownKey { Value = "ohne" };
+                var prms = new NamedParameters { new NamedParameter("Erfassungsart", "4100") };
+                var docs = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisDispoBestandBelege().Run(man, prms, rows, drill, null);
+                Assert.Null(docs.ErrorMessage);
+                Assert.Equal("ohne", Assert.Single(docs)["Standort"]);
+                Assert.Equal("EBB", docs[0]["Belegkennzeichen"]);
+            }
+        }
+
+        // DISPO-15: the cockpit's detail panels are shown as the user set them: listed panels per their setting, the
+        // others hidden (part modification DispositionPartModification).
+        [Fact]
+        public void DispositionPartModification_PanelsPerUserSetting()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var refs = new Renlarex.OfficeLine.Shared.RealTimeData.PartModificationProcess.DetailPartReferences
+                {
+                    new Renlarex.OfficeLine.Shared.RealTimeData.PartModificationProcess.DetailPartReference { KeyValue = "frmArtikelInfo" },
+                    new Renlarex.OfficeLine.Shared.RealTimeData.PartModificationProcess.DetailPartReference { KeyValue = "lstBestandBelege" },
+                };
+                new belnetor.Sage100.Wawi.Disposition.RealTimeData.PartModificatoin.DispositionPartModification().Run(man, "DispoCockpit", refs);
+                Assert.True(refs[0].IsVisible);
+                Assert.False(refs[1].IsVisible);
+            }
+        }
     }
 }

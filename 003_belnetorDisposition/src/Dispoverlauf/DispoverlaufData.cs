@@ -73,7 +73,7 @@ namespace belnetor.Disposition.Dispoverlauf
             var query = @"WITH belege AS (SELECT 0 AS DispoType, ISNULL(KHKVKBelege.USER_Standort, 'ohne') AS Standort, KHKVKBelege.Mandant, KHKVKBelege.BelID, BelPosID
                           FROM KHKVKBelege INNER JOIN KHKVKBelegePositionen ON KHKVKBelegePositionen.Mandant = KHKVKBelege.Mandant AND KHKVKBelegePositionen.BelID = KHKVKBelege.BelID
                           UNION SELECT 1 AS DispoType, ISNULL(KHKEKBelege.USER_Standort, 'ohne') AS Standort, KHKEKBelege.Mandant, KHKEKBelege.BelID, BelPosID
-                          FROM KHKEKBelege INNER JOIN KHKEKBelegePositionen ON KHKEKBelegePositionen.Mandant = KHKEKBelege.Mandant AND KHKEKBelegePositionen.BelID = ELBELOREkbelege.BelID
+                          FROM KHKEKBelege INNER JOIN KHKEKBelegePositionen ON KHKEKBelegePositionen.Mandant = KHKEKBelege.Mandant AND KHKEKBelegePositionen.BelID = KHKEKBelege.BelID
                           UNION SELECT 70 AS DispoType, ISNULL(ELBELORPpsFaBelege.USER_Standort, 'ohne') AS Standort, ELBELORPpsFaBelege.Mandant, ELBELORPpsFaBelege.BelID, ELBELORPpsFaBelege.BelID AS BelPosID FROM ELBELORPpsFaBelege
                           UNION SELECT 80 AS DispoType, ISNULL(ELBELORPpsFaBelege.USER_Standort, 'ohne') AS Standort, ELBELORPpsFaBelege.Mandant, ELBELORPpsFaBelege.BelID, ELBELORPpsFaBelege.BelID AS BelPosID FROM ELBELORPpsFaBelege
                           UNION SELECT 81 AS DispoType, ISNULL(ELBELORPpsFaBelege.USER_Standort, 'ohne') AS Standort, ELBELORPpsFaBelege.Mandant, ELBELORPpsFaBelege.BelID, ELBELORPpsFaBelege.BelID AS BelPosID FROM ELBELORPpsFaBelege

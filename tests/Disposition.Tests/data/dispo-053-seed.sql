@@ -71,3 +71,17 @@ DELETE FROM USysTan WHERE Name = 'USysConnectionId'
 GO
 INSERT INTO USysTan (Name, Mandant, Wert) VALUES ('USysConnectionId', 0, 100)
 GO
+-- DISPO-14/15: the cockpit package DispoCockpit with a list and a form view as detail parts, and the user sa's
+-- panel settings (the form shown, the stock documents list hidden)
+DELETE FROM USysRtdParts WHERE Name IN ('DispoCockpit', 'lstBestandBelege', 'frmArtikelInfo')
+GO
+INSERT INTO USysRtdParts (Name, FullName, PartType, Title, KeyValue, PartnerId, PackageId, MasterName) VALUES
+ ('DispoCockpit', 'belnetor.Dispo.DispoCockpit', 2, 'Dispositionscockpit', 'DispoCockpit', 'belnetor', 'Dispo', NULL),
+ ('lstBestandBelege', 'belnetor.Dispo.lstBestandBelege', 0, 'Bestandsbelege', 'lstBestandBelege', 'belnetor', 'Dispo', 'DispoCockpit'),
+ ('frmArtikelInfo', 'belnetor.Dispo.frmArtikelInfo', 1, 'Artikelinfo', 'frmArtikelInfo', 'belnetor', 'Dispo', 'DispoCockpit')
+GO
+DELETE FROM abaDisBenutzerEinstellungenUI WHERE Mandant = 1
+GO
+INSERT INTO abaDisBenutzerEinstellungenUI (Mandant, Benutzer, MasterElement, DetailElement, Sichtbar) VALUES
+ (1, 'sa', 'DispoCockpit', 'frmArtikelInfo', -1), (1, 'sa', 'DispoCockpit', 'lstBestandBelege', 0)
+GO
