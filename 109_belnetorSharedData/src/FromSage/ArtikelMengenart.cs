@@ -51,6 +51,17 @@ namespace belnetor.Shared.FromSage
         Lagerplaetze = Lagermenge,
         Versand = Lagermenge,
         BasisMenge = Basismenge,
-        UZ = Lagermenge
+        UZ = Lagermenge,
+        // names of the labelling (090): the trade unit of a shipping unit counts in the stock unit
+        BasisEinheit = Basismenge,
+        VerkaufsEinheit = Verkaufsmenge,
+        VerpackungsEinheit = Verpackungsmenge,
+        Handelseinheit = Lagermenge,
+        // names of the MDE builders (074): not set, the article's (trade) unit, the base unit; production orders
+        // are ordered in the stock unit
+        Unbekannt = Undefined,
+        ArtikelMengeneinheit = Verkaufsmenge,
+        ATMENGEBASIS = Basismenge,
+        Bestellmenge = Lagermenge
     }
 }

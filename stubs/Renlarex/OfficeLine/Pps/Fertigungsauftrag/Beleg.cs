@@ -60,6 +60,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public int VerursacherHandle { get; set; }
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
+        /// <summary>The value of the user-defined field <paramref name="name"/>.</summary>
+        public object UserDefinedField(string name) => UserDefinedFields[name]?.Value;
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         /// <summary>Values the caller carries with the order (the host keeps them, nothing reads them).</summary>
         public ParameterBag Bag { get; set; } = new ParameterBag();
@@ -266,6 +268,14 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 pc.AppendInParameter("man", typeof(short), _mandant.Id);
                 pc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
                 pc.ExecuteNonQuery();
+                foreach (var f in p.UserDefinedPropertiesChanged)
+                {
+                    var uc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelegePositionen SET " + f.Key + " = @v WHERE Mandant = @man AND BelPosID = @pos");
+                    uc.AppendInParameter("v", f.Value?.GetType() ?? typeof(string), f.Value);
+                    uc.AppendInParameter("man", typeof(short), _mandant.Id);
+                    uc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
+                    uc.ExecuteNonQuery();
+                }
             }
             var dv = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("DELETE FROM ELBELORPpsFaBelegeBedarfVerursacher WHERE Mandant = @man AND BelID = @id");
             dv.AppendInParameter("man", typeof(short), _mandant.Id);
