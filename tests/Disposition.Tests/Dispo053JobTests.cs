@@ -22,8 +22,7 @@ namespace Disposition.Tests
             var type = Rtd.GetTypes().Single(t => t.Name == cls && typeof(MacroProcessBase).IsAssignableFrom(t));
             var prms = new NamedParameters();
             prms.AddRange(pairs.Select(p => new NamedParameter(p.Substring(0, p.IndexOf('=')), p.Substring(p.IndexOf('=') + 1))));
-            try { return ((MacroProcessBase)Activator.CreateInstance(type, true)).Run(man, prms, out cancel, out message); }
-            catch (Exception e) { throw new Exception(e.ToString()); }
+            return ((MacroProcessBase)Activator.CreateInstance(type, true)).Run(man, prms, out cancel, out message);
         }
 
         // DISPO-04: the user's changed planning row of the loaf becomes a production order (052 FaBuildEngine through
@@ -292,6 +291,30 @@ namespace Disposition.Tests
                 new belnetor.Sage100.Wawi.Disposition.RealTimeData.PartModificatoin.DispositionPartModification().Run(man, "DispoCockpit", refs);
                 Assert.True(refs[0].IsVisible);
                 Assert.False(refs[1].IsVisible);
+            }
+        }
+
+        // Rules the macros rest on: a framework contract needs the article's framework procurement cycle (the whole run
+        // stops, nothing written); a split of a planning row that no longer exists is cancelled; the growth recalculation
+        // refuses a call without its growth factor.
+        [Fact]
+        public void Macros_RefuseIncompleteRequests()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("update abaDisArtikelStatistikBenutzer set DisponierenRahmen = 2000, RahmenvertragBeginn = '2027-01-01', RahmenvertragEnde = '2027-12-31', RahmenvertragErsterPlantermin = '2027-02-01' where RecordId = 1");
+                Macro(man, "RahmvertragEinkaufErstellen", out var cancel, out var msg);
+                Assert.True(cancel);
+                Assert.Contains("Beschaffungszyklus-Rahmen = 0", msg);
+                Assert.Equal(0, conn.QuerySingle<int>("select count(*) from ELBELORRahmenvertrag"));
+
+                Macro(man, "BelegAufteilen", out cancel, out msg, "_RecordId=999");
+                Assert.True(cancel);
+                Assert.StartsWith("Es konnte kein Dispositionseintrag gefunden werden.", msg);
+
+                Assert.Throws<ArgumentNullException>(() => Macro(man, "AbsatzplanCalculate", out cancel, out msg, "pPlanID=71", "pPlannummer=P-BROT", "pDatumBeginn=2027-01-01"));
+                Assert.Equal(50m, conn.QuerySingle<decimal>("select MengeBasis0 from ELBELORArtikelplanungPositionen where PlanPosID = 7103"));
             }
         }
     }
