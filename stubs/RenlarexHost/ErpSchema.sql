@@ -3208,3 +3208,13 @@ ALTER TABLE ELBELOREKBelegarten ADD Disposition smallint NULL
 GO
 ALTER TABLE ELBELORVKBelegarten ADD Disposition smallint NULL
 GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Lieferwoche int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Lieferwoche int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Einmalkunde smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0Einmalkunde smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Matchcode varchar(255) NULL
+GO

@@ -251,7 +251,7 @@ namespace Disposition.Tests
 
         // DISPO-14: cockpit views: the detail parts of the cockpit package as rows (business process
         // DisBenutzerEinstellungenUIDetailParts on the screen metadata), and the stock documents view enriched with the
-        // purchase document's kind and location, "ohne" for none (DisDispoBestandBelege).
+        // purchase document's kind and location, "ohne" for none (DisDispoBestandBelege); the history view opens with the stock.
         [Fact]
         public void CockpitViews_DetailPartsAndStockDocuments()
         {
@@ -273,6 +273,15 @@ namespace Disposition.Tests
                 Assert.Null(docs.ErrorMessage);
                 Assert.Equal("ohne", Assert.Single(docs)["Standort"]);
                 Assert.Equal("EBB", docs[0]["Belegkennzeichen"]);
+
+                // the history view starts with the article's stock of the planning statistics (003 DispoverlaufData, DisDispoverlauf)
+                man.MainDevice.RealConnection().Execute("update abaDisArtikelStatistik set Bestand = 175 where Artikelnummer = 'D-100'");
+                drill.Keys.ParentKey1 = new DrilldownKey { Value = "D-100" }; drill.Keys.ParentKey2 = new DrilldownKey { Value = "0" };
+                var verlauf = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisDispoverlauf()
+                    .Run(man, new NamedParameters { new NamedParameter("MitPps", "0") }, new RowSet(), drill, null);
+                Assert.Null(verlauf.ErrorMessage);
+                Assert.Equal(998, Convert.ToInt32(verlauf[0]["DispoType"]));
+                Assert.Equal(175m, Convert.ToDecimal(verlauf[0]["Bestand"]));
             }
         }
 

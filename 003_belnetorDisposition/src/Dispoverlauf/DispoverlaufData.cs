@@ -207,7 +207,7 @@ namespace belnetor.Disposition.Dispoverlauf
             + "    AND ELBELORDispoArtikel.Type = 0"
             + "    AND BEL.Belegkennzeichen IN(SELECT Kennzeichen FROM KHKVKBelegarten WHERE GGBestellt = -1 AND Disposition = -1) "
             + " GROUP BY ELBELORDispoArtikel.LieferWoche, ELBELORDispoArtikel.vorposid, POS.LieferWoche, POS.Liefertermin, POS.position, BEL.belegjahr, BEL.belegnummer, BEL.belid,BEL.belegkennzeichen, "
-            + "     khkvkbelegevorgaenge.vorid, khkkontokorrent.matchcode, BEL.a0matchcode, BEL.a0empfaenger, BEL.a0einmalkunde, ELBELORArtikel.DezimalstellenBasis, ELBELORArtikel.Basismengeneinheit, ELBELORDispoArtikel.Type, BEL.USER_Standort "
+            + "     khkvkbelegevorgaenge.vorid, ELBELORKontokorrent.Matchcode, BEL.a0matchcode, BEL.a0empfaenger, BEL.a0einmalkunde, ELBELORArtikel.DezimalstellenBasis, ELBELORArtikel.Basismengeneinheit, ELBELORDispoArtikel.Type, BEL.USER_Standort "
             + "ORDER BY ELBELORDispoArtikel.LieferWoche, ELBELORDispoArtikel.VorPosID, POS.Liefertermin, POS.LieferWoche, BEL.Belegjahr, BEL.Belegnummer, BEL.BelID, POS.Position";
             var param = new
             {
