@@ -3245,3 +3245,24 @@ GO
 -- 074 (MDE): the carrier user field of a sales document, stamped from the shipping method before save
 ALTER TABLE ELBELORVKBelege ADD USER_Spedition varchar(255) NULL
 GO
+-- 052 053 (sales-plan growth recalculation): the plan position's second quantity
+ALTER TABLE ELBELORArtikelplanungPositionen ADD MengeBasis1 decimal(19,6) NULL
+GO
+-- 003 053 (disposition history): the storage location of a stock row
+ALTER TABLE ELBELORLagerplatzbestaende ADD Lagerkennung varchar(255) NULL
+GO
+-- 003 053 (disposition history): document kinds that count for the disposition
+ALTER TABLE ELBELOREKBelegarten ADD Disposition smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Disposition smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Lieferwoche int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Lieferwoche int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Einmalkunde smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0Einmalkunde smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Matchcode varchar(255) NULL
+GO

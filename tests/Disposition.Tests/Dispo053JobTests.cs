@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using belnetor.Sage100.Integration.Data;
 using Dapper;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
@@ -21,8 +22,7 @@ namespace Disposition.Tests
             var type = Rtd.GetTypes().Single(t => t.Name == cls && typeof(MacroProcessBase).IsAssignableFrom(t));
             var prms = new NamedParameters();
             prms.AddRange(pairs.Select(p => new NamedParameter(p.Substring(0, p.IndexOf('=')), p.Substring(p.IndexOf('=') + 1))));
-            try { return ((MacroProcessBase)Activator.CreateInstance(type, true)).Run(man, prms, out cancel, out message); }
-            catch (Exception e) { throw new Exception(e.ToString()); }
+            return ((MacroProcessBase)Activator.CreateInstance(type, true)).Run(man, prms, out cancel, out message);
         }
 
         // DISPO-04: the user's changed planning row of the loaf becomes a production order (052 FaBuildEngine through
@@ -88,6 +88,242 @@ namespace Disposition.Tests
                 Assert.Equal("D-200", (string)pos.Artikelnummer);
                 Assert.Equal(100m, Convert.ToDecimal(pos.MengeBasis));
                 Assert.Equal(0m, conn.QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where Artikelnummer = 'D-200'"));
+            }
+        }
+
+        // DISPO-07: the sales plan's months from the start date on are recalculated as the same month of the year before
+        // times the growth factor (052 AbsatzplanManager, macro AbsatzplanCalculate); earlier months stay.
+        [Fact]
+        public void AbsatzplanCalculate_GrowthOnLastYear()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "AbsatzplanCalculate", out var cancel, out var msg, "pPlanID=71", "pPlannummer=P-BROT", "pWachstumsfaktor=1.1", "pDatumBeginn=2027-01-01");
+                Assert.False(cancel, msg);
+                var rows = man.MainDevice.RealConnection().Query("select PlanPosID, MengeBasis0, MengeBasis1 from ELBELORArtikelplanungPositionen where PlanID = 71 order by PlanPosID").ToList();
+                Assert.Equal(new[] { 200m, 180m, 220m, 198m }, rows.Select(r => (decimal)Convert.ToDecimal(r.MengeBasis0)).ToArray());
+                Assert.Equal(0m, Convert.ToDecimal(rows[2].MengeBasis1));
+            }
+        }
+
+        // DISPO-08: editing a user's planning row: the purchase recalculation of 200 kg in sacks (052 DispoCalculator,
+        // macro DispoArtikelStatBenutzerCalculate) gives the prices per unit and the total of 8 sacks; "set to order"
+        // copies the proposal into the quantity to order (macro DispoArtikelStatBenutzerDisponierenSetzen).
+        [Fact]
+        public void DispoArtikelStatBenutzer_CalculateAndSetDisponieren()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "DispoArtikelStatBenutzerCalculate", out var cancel, out var msg, "_RecordId=1", "_Benutzer=sa", "_Disponieren=200", "_Bereich=EK", "_Field=DisponierenEKME");
+                Assert.False(cancel, msg);
+                Assert.Equal(0.5m, decimal.Parse(result.TryGetItem("_EinzelpreisBasisME").Value, System.Globalization.CultureInfo.InvariantCulture));
+                Assert.Equal(100m, decimal.Parse(result.TryGetItem("_Gesamtpreis").Value, System.Globalization.CultureInfo.InvariantCulture));
+                Assert.Equal(100m, decimal.Parse(result.TryGetItem("_SummeGesamtpreis").Value, System.Globalization.CultureInfo.InvariantCulture));
+
+                Macro(man, "DispoArtikelStatBenutzerDisponierenSetzen", out cancel, out msg, "_RecordId=1");
+                Assert.False(cancel, msg);
+                Assert.Equal(160m, man.MainDevice.RealConnection().QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where RecordId = 1"));
+            }
+        }
+
+        // DISPO-09: "emergency quantity to order" puts the row's emergency demand, rounded up to whole packs, into the
+        // proposal and the quantity to order (macro DispoSetDisponierenNotMenge); the company's planning setting is read
+        // back by number (macro class DispoGetMandantProperty).
+        [Fact]
+        public void DispoSetDisponierenNotMenge_AndMandantProperty()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "DispoSetDisponierenNotMenge", out var cancel, out var msg, "_Benutzer=sa");
+                Assert.False(cancel, msg);
+                var row = man.MainDevice.RealConnection().QuerySingle("select DispoBedarf, Dispovorschlag, Disponieren, DisponierenEKME from abaDisArtikelStatistikBenutzer where RecordId = 1");
+                Assert.Equal(60m, Convert.ToDecimal(row.DispoBedarf));
+                Assert.Equal(100m, Convert.ToDecimal(row.Disponieren));     // 60 kg up to packs of 50
+                Assert.Equal(4m, Convert.ToDecimal(row.DisponierenEKME));   // sacks of 25 kg
+
+                var result = Macro(man, "DispoGetMandantProperty", out cancel, out msg, "_Eigenschaft=250200527", "_Wert=");
+                Assert.False(cancel, msg);
+                Assert.Equal("EBB", result.TryGetItem("_Wert").Value);
+            }
+        }
+
+        // DISPO-10: the library call copies the emergency quantity of each row of the screen's purchase list into the
+        // quantity to order and its purchase units (AppLibrary DispoNotMengeBedarfToDisponieren).
+        [Fact]
+        public void NotMengeBedarfToDisponieren_CopiesIntoScreenRows()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var row = new DataContainer();
+                row.Fill("Disponieren", 0m); row.Fill("NotMenge", 60m); row.Fill("UmrechnungsfaktorEK", 25m);
+                var data = new DataContainer();
+                data.SetChild(new DataContainerSet { row }, "DispoArtikelEK");
+                var call = new belnetor.Sage100.Wawi.Disposition.RealTimeData.AppLibraryCalls.DispoNotMengeBedarfToDisponieren();
+                Assert.Equal(string.Empty, call.Run(man, "NotMengeBedarfToDisponieren", data));
+                Assert.Equal(60m, Convert.ToDecimal(row["Disponieren"]));
+                Assert.Equal(2.4m, Convert.ToDecimal(row["DisponierenEKME"]));
+            }
+        }
+
+        // DISPO-11: restarting the data preparation runs the planning model (003 DisModel) under the company's semaphore
+        // and stops at its own bulk-copy check; the last-run check reports when no preparation has finished, and how
+        // old the last one is.
+        [Fact]
+        public void DispoJobRestart_StopsAtBulkCopy_LastRunChecked()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "DispoJobRestart", out var cancel, out var msg);
+                Assert.True(cancel);
+                Assert.Equal("Only SqlConnection Supported", msg);
+
+                Macro(man, "DispoArtikelCheckLetzteAusfuehrungsZeit", out cancel, out msg);
+                Assert.Equal("Es wurde noch keine Datenaktualisierung gestartet.", msg);
+
+                man.MainDevice.RealConnection().Execute("insert into abaDisAusfuerungsZeiten (Mandant, Bezeichnung, StartZeit, EndeZeit) values (1, 'DisModel.Execute', @s, @e)",
+                    new { s = DateTime.Now.AddDays(-2).AddHours(-3), e = DateTime.Now.AddDays(-2).AddHours(-2) });
+                Macro(man, "DispoArtikelCheckLetzteAusfuehrungsZeit", out cancel, out msg);
+                Assert.StartsWith("Die letzte Datenaktualisierung ist älter als 2 Tage und 2 Stunden", msg);
+            }
+        }
+
+        // DISPO-12: splitting a planning row: the form opens with the row's 130 kg as one position (data service
+        // BelegAufteilenDataService, OpenForm); split into 80 kg on 20 Jan and 50 kg on 3 Feb with a document per date,
+        // Execute makes two purchase orders (052 BestellungBuildEngine) and the row is done.
+        [Fact]
+        public void BelegAufteilen_SplitsIntoTwoPurchaseOrders()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                Macro(man, "BelegAufteilen", out var cancel, out var msg, "_RecordId=1");
+                Assert.False(cancel, msg);
+                var ds = new belnetor.Sage100.Wawi.Disposition.RealTimeData.Dataservice.BelegAufteilenDataService();
+                ds.Initialize(man);
+                var data = new DataContainer();
+                data.Fill("RecordId", 1); data.Fill("Benutzer", "sa");
+                ds.Execute(new DataServiceExecuteRequest { MethodName = "OpenForm", Data = data });
+                Assert.Equal("L-100", data["Lieferant"]);
+                var pos = (DataContainerSet)data.GetChild("Positionen");
+                Assert.Equal(130m, Convert.ToDecimal(Assert.Single(pos)["MengeBasis"]));
+
+                var second = new DataContainer();
+                foreach (var f in pos[0].FieldEntries) second.Fill(f.Key, f.Value);
+                pos[0]["MengeBasis"] = 80m;
+                second["MengeBasis"] = 50m; second["Liefertermin"] = new DateTime(2027, 2, 3);
+                pos.Add(second);
+                data["Belegkennzeichen"] = "EBB"; data["Belegdatum"] = new DateTime(2027, 1, 13); data["Belegjahr"] = (short)2027;
+                data["Erfassungsart"] = (short)0; data["LieferterminModus"] = 0;
+                ds.Execute(new DataServiceExecuteRequest { MethodName = "Execute", Data = data });
+                Assert.Equal(2, Convert.ToInt32(data["AnzahlBelege"]));
+                var orders = man.MainDevice.RealConnection().Query("select b.Liefertermin, p.MengeBasis from KHKEKBelege b join KHKEKBelegePositionen p on p.BelID = b.BelID where p.Artikelnummer = 'D-100' order by b.Liefertermin").ToList();
+                Assert.Equal(new[] { 80m, 50m }, orders.Select(o => (decimal)Convert.ToDecimal(o.MengeBasis)).ToArray());
+                Assert.Equal(0m, man.MainDevice.RealConnection().QuerySingle<decimal>("select Disponieren from abaDisArtikelStatistikBenutzer where RecordId = 1"));
+            }
+        }
+
+        // DISPO-13: the company's planning settings: the macro GrundlagenMandanteneinstellungen splits the bit value of
+        // the plan basis into its flags; the settings screen's data service reads the settings and saves a change, and
+        // refuses a save whose version stamp is not the stored one (Concurrency) without writing it.
+        [Fact]
+        public void Mandanteneinstellungen_BitsReadAndSaved()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var result = Macro(man, "GrundlagenMandanteneinstellungen", out var cancel, out var msg, "_Methode=GetPlanermittlungAufBasisBits",
+                    "_PlanermittlungAufBasisBitsValue=11", "_PlanermittlungAufBasisBitAbsatzplanung=0", "_PlanermittlungAufBasisBitOffeneRV=0",
+                    "_PlanermittlungAufBasisBitOffeneAuftraege=0", "_PlanermittlungAufBasisBitOffeneAuftraegeAktion=0", "_PlanermittlungAufBasisBitFertigungsbedarf=0");
+                Assert.False(cancel, msg);
+                Assert.Equal(new[] { "1", "2", "0", "8", "0" }, new[] { "Absatzplanung", "OffeneRV", "OffeneAuftraege", "OffeneAuftraegeAktion", "Fertigungsbedarf" }
+                    .Select(n => result.TryGetItem("_PlanermittlungAufBasisBit" + n).Value).ToArray());
+
+                var ds = new belnetor.Sage100.Wawi.Disposition.RealTimeData.Dataservice.MandantenPropertyDataService();
+                ds.Initialize(man);
+                var data = ds.GetItem(new DataActionRequest { Key = "1" }).Data;
+                Assert.Equal("EBB", data["EKBelegKennzeichen"]);
+                data["EKBelegKennzeichen"] = "EBX";
+                Assert.Equal(DataActionResultStatus.Concurrency, ds.Update(new DataActionRequest<DataContainer> { Data = data, VersionStamp = "stale" }).Status);
+                var conn = man.MainDevice.RealConnection();
+                Assert.Equal("EBB", conn.QuerySingle<string>("select Wert from ELBELORMandanten where Eigenschaft = 250200527"));
+                Assert.Equal(DataActionResultStatus.Ok, ds.Update(new DataActionRequest<DataContainer> { Data = data, VersionStamp = data.VersionStamp }).Status);
+                Assert.Equal("EBX", conn.QuerySingle<string>("select Wert from ELBELORMandanten where Eigenschaft = 250200527"));
+            }
+        }
+
+        // DISPO-14: cockpit views: the detail parts of the cockpit package as rows (business process
+        // DisBenutzerEinstellungenUIDetailParts on the screen metadata), and the stock documents view enriched with the
+        // purchase document's kind and location, "ohne" for none (DisDispoBestandBelege); the history view opens with the stock.
+        [Fact]
+        public void CockpitViews_DetailPartsAndStockDocuments()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var parts = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisBenutzerEinstellungenUIDetailParts()
+                    .Run(man, new NamedParameters(), new RowSet(), null, new System.Collections.Generic.Dictionary<string, string> { ["MasterElementName"] = "DispoCockpit" });
+                Assert.Null(parts.ErrorMessage);
+                Assert.Equal(new[] { "frmArtikelInfo", "lstBestandBelege" }, parts.Select(r => (string)r["KeyValue"]).ToArray());
+                Assert.All(parts, r => Assert.Equal("DispoCockpit", r["MasterElement"]));
+
+                man.MainDevice.RealConnection().Execute("insert into ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, A0Empfaenger) values (1, 901, 'EBB', 901, '2027-01-10', 'L-100')");
+                var rows = new RowSet { Columns = { "BelID", "Belegart", "Standort" } };
+                var row = new Row(); row.Fill("BelID", 901); rows.Add(row);
+                var drill = new DrilldownInformation();
+                drill.Keys.ParentKey1 = new DrilldownKey { Value = "sa" }; drill.Keys.ParentKey2 = new DrilldownKey { Value = "1" }; drill.Keys.ParentKey4 = new DrilldownKey { Value = "ohne" };
+                var prms = new NamedParameters { new NamedParameter("Erfassungsart", "4100") };
+                var docs = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisDispoBestandBelege().Run(man, prms, rows, drill, null);
+                Assert.Null(docs.ErrorMessage);
+                Assert.Equal("ohne", Assert.Single(docs)["Standort"]);
+                Assert.Equal("EBB", docs[0]["Belegkennzeichen"]);
+
+                // the history view starts with the article's stock of the planning statistics (003 DispoverlaufData, DisDispoverlauf)
+                man.MainDevice.RealConnection().Execute("update abaDisArtikelStatistik set Bestand = 175 where Artikelnummer = 'D-100'");
+                drill.Keys.ParentKey1 = new DrilldownKey { Value = "D-100" }; drill.Keys.ParentKey2 = new DrilldownKey { Value = "0" };
+                var verlauf = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisDispoverlauf()
+                    .Run(man, new NamedParameters { new NamedParameter("MitPps", "0") }, new RowSet(), drill, null);
+                Assert.Null(verlauf.ErrorMessage);
+                Assert.Equal(998, Convert.ToInt32(verlauf[0]["DispoType"]));
+                Assert.Equal(175m, Convert.ToDecimal(verlauf[0]["Bestand"]));
+            }
+        }
+
+        // DISPO-15: the cockpit's detail panels are shown as the user set them: listed panels per their setting, the
+        // others hidden (part modification DispositionPartModification).
+        [Fact]
+        public void DispositionPartModification_PanelsPerUserSetting()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var refs = new Renlarex.OfficeLine.Shared.RealTimeData.PartModificationProcess.DetailPartReferences
+                {
+                    new Renlarex.OfficeLine.Shared.RealTimeData.PartModificationProcess.DetailPartReference { KeyValue = "frmArtikelInfo" },
+                    new Renlarex.OfficeLine.Shared.RealTimeData.PartModificationProcess.DetailPartReference { KeyValue = "lstBestandBelege" },
+                };
+                new belnetor.Sage100.Wawi.Disposition.RealTimeData.PartModificatoin.DispositionPartModification().Run(man, "DispoCockpit", refs);
+                Assert.True(refs[0].IsVisible);
+                Assert.False(refs[1].IsVisible);
+            }
+        }
+
+        // Rules the macros rest on: a framework contract needs the article's framework procurement cycle (the whole run
+        // stops, nothing written); a split of a planning row that no longer exists is cancelled; the growth recalculation
+        // refuses a call without its growth factor.
+        [Fact]
+        public void Macros_RefuseIncompleteRequests()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("update abaDisArtikelStatistikBenutzer set DisponierenRahmen = 2000, RahmenvertragBeginn = '2027-01-01', RahmenvertragEnde = '2027-12-31', RahmenvertragErsterPlantermin = '2027-02-01' where RecordId = 1");
+                Macro(man, "RahmvertragEinkaufErstellen", out var cancel, out var msg);
+                Assert.True(cancel);
+                Assert.Contains("Beschaffungszyklus-Rahmen = 0", msg);
+                Assert.Equal(0, conn.QuerySingle<int>("select count(*) from ELBELORRahmenvertrag"));
+
+                Macro(man, "BelegAufteilen", out cancel, out msg, "_RecordId=999");
+                Assert.True(cancel);
+                Assert.StartsWith("Es konnte kein Dispositionseintrag gefunden werden.", msg);
+
+                Assert.Throws<ArgumentNullException>(() => Macro(man, "AbsatzplanCalculate", out cancel, out msg, "pPlanID=71", "pPlannummer=P-BROT", "pDatumBeginn=2027-01-01"));
+                Assert.Equal(50m, conn.QuerySingle<decimal>("select MengeBasis0 from ELBELORArtikelplanungPositionen where PlanPosID = 7103"));
             }
         }
     }
