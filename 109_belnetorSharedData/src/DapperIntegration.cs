@@ -17,7 +17,7 @@ namespace belnetor.Shared.Data
             {
                 string name = reader.GetName(x);
                 if (userFields.Contains(name))
-                    userFields[name].Value = reader[x];
+                    userFields[name].Value = reader.IsDBNull(x) ? null : reader[x]; // a database NULL is null, as Dapper reads it for properties
             }
         }
 

@@ -3126,3 +3126,6 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 086 088 089 093 (RENROZO batches): the ordering column of the release tracking (109 ChargeData reads the latest row)
+ALTER TABLE dalnoViaFreigabeStatusTracking ADD RecordId int NULL
+GO

@@ -15,7 +15,7 @@ namespace RenrozoChargen.Tests
         private readonly ITestOutputHelper _out;
         public ChargenJobTests(ITestOutputHelper output) { _out = output; }
 
-        // RNZ-13: load a batch (raises GX belnetorChargeMainContainerLoad); the details (deep) stop at the missing table abaKomBelege.
+        // RNZ-13: load a batch (raises GX belnetorChargeMainContainerLoad) and save it; the details (deep) stop at the missing table abaKomBelege.
         [Fact]
         public void ChargeMainContainer_LoadSave()
         {
@@ -25,8 +25,12 @@ namespace RenrozoChargen.Tests
                 _out.WriteLine(c.Charge + " " + c.Verfallsdatum + " " + c.Matchcode + " " + c.AbaArtikelCharge);
                 Assert.Equal("BERGKAESE", c.Matchcode);
                 Assert.Equal(new DateTime(2026, 12, 31), c.Verfallsdatum);
-                // saving (ChargeHelper.Save) stops in 109's ChargeData.Upsert: the user fields read with the batch hold
-                // DBNull for empty columns, which Dapper's DynamicParameters refuses ("cannot be used as a parameter value").
+                // saved with a changed best-before date (the user fields read with it are empty: null, not DBNull)
+                c.Verfallsdatum = new DateTime(2027, 1, 31);
+                Assert.True(ChargeHelper.Save(man, c, true, new ApplicationStateInfo(), out _));
+                Assert.Equal(new DateTime(2027, 1, 31), man.Scalar<DateTime>("SELECT Verfallsdatum FROM ELBELORChargen WHERE Artikel = 'K-100' AND Charge = 'C1'"));
+                // the batch's first analysis: K-100's two active characteristics
+                Assert.Equal(2, man.Scalar<int>("SELECT COUNT(*) FROM dalnoViaAnalysen WHERE Charge = 'C1' AND AnalysenID IN (1, 2)"));
                 // an unknown batch gives no container
                 Assert.Null(ChargeHelper.GetChargeMainContainer(man, "K-100", 0, "C9", false));
             }
