@@ -392,6 +392,8 @@ CREATE TABLE ELBELORGruppen (
 )
 GO
 CREATE TABLE dalnoViaFreigabeStatusTracking (
+    -- read in insert order by 109 ChargeData (latest tracking row of a batch; 090 table import)
+    RecordId int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Mandant smallint NULL,
     Artikelnummer varchar(255) NULL,
     AuspraegungId int NULL,
@@ -3126,6 +3128,141 @@ GO
 -- 026 095 (RENROZO pallets): the recipient's matchcode of a sales document
 ALTER TABLE ELBELORVKBelege ADD A0Matchcode varchar(255) NULL
 GO
--- 086 088 089 093 (RENROZO batches): the ordering column of the release tracking (109 ChargeData reads the latest row)
-ALTER TABLE dalnoViaFreigabeStatusTracking ADD RecordId int NULL
+-- 056 059 (ErwKundLiefPflege, EKL-05): the references of a sales position (a cancellation's Referenz1 = the cancelled
+-- position)
+CREATE TABLE KHKVKBelegePositionenReferenz (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    BelPosID int NOT NULL,
+    Referenz1 int NULL,
+    PRIMARY KEY (Mandant, BelPosID)
+)
+GO
+-- 056 059 (EKL-05): the EU country a sales document is delivered to, its reference number; the position kind as the
+-- proof of arrival reads it (PosType, 1 = article), the position's second description
+ALTER TABLE ELBELORVKBelege ADD EULand varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Referenznummer varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD PosType smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Bezeichnung2 varchar(255) NULL
+GO
+-- 101 102 128 Verfuegbarkeit: production planning stacks and their lines, the demand causers of planning stack lines
+CREATE TABLE ELBELORPpsDispoStapel (
+    Mandant smallint NOT NULL,
+    Stapelkennung varchar(255) NOT NULL,
+    Dispowoche int NULL,
+    Dispotermin datetime NULL,
+    Terminierung smallint NULL,
+    MindestmengeCheck smallint NULL,
+    [Timestamp] rowversion NULL,
+    PRIMARY KEY (Mandant, Stapelkennung)
+)
+GO
+CREATE TABLE ELBELORPpsDispoStapelPositionen (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    Stapelkennung varchar(255) NULL,
+    Dispowoche int NULL,
+    Dispotermin datetime NULL,
+    Starttermin datetime NULL,
+    Startwoche int NULL,
+    Endtermin datetime NULL,
+    Endwoche int NULL,
+    Terminierung smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Matchcode varchar(255) NULL,
+    Variante varchar(255) NULL,
+    Bedarfsmenge decimal(19,6) NULL,
+    Fertigungsmenge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORDispoStapelPositionenVerursacher (
+    Mandant smallint NOT NULL,
+    Verursachertyp smallint NOT NULL,
+    DispoPosID int NOT NULL,
+    DispoPosTyp smallint NOT NULL,
+    VerursacherID int NOT NULL,
+    VerursacherSubID int NOT NULL,
+    ReferenzID int NULL,
+    MengeBasis decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, Verursachertyp, DispoPosID, DispoPosTyp, VerursacherID, VerursacherSubID)
+)
+GO
+-- 037 042 (reservation info of a sales position): the bill-of-materials kind of a sales document position
+ALTER TABLE ELBELORVKBelegePositionen ADD Stuecklistentyp smallint NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD BelPosID int NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD Artikelnummer varchar(255) NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD AuspraegungID int NULL
+GO
+-- 053 (Disposition RealTimeData): the AppDesigner's screen parts (metadata provider); details of a package name it in MasterName
+CREATE TABLE USysRtdParts (
+    Name varchar(255) NOT NULL,
+    FullName varchar(255) NULL,
+    PartType smallint NOT NULL,
+    Title varchar(255) NULL,
+    KeyValue varchar(255) NULL,
+    PartnerId varchar(255) NULL,
+    PackageId varchar(255) NULL,
+    MasterName varchar(255) NULL
+)
+GO
+-- 052 053 (disposition production orders): the location a production order is planned for
+ALTER TABLE ELBELORPpsFaBelege ADD USER_Standort varchar(255) NULL
+GO
+-- 052 053 (disposition sales documents, stock documents screen): the location of a sales document
+ALTER TABLE ELBELORVKBelege ADD USER_Standort varchar(255) NULL
+GO
+-- 124 (address import): first contact and postal town of an address, the collective-account setting of an account, the
+-- bank accounts of addresses, the tax code of a (collective) general ledger account
+ALTER TABLE ELBELORAdressen ADD Erstkontakt datetime NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostOrt varchar(255) NULL
+GO
+ALTER TABLE ELBELORKontokorrent ADD Sammelkto smallint NULL
+GO
+ALTER TABLE ELBELORSachkonten ADD Steuercode smallint NULL
+GO
+CREATE TABLE ELBELORBankverbindungenD (
+    ID int NOT NULL,
+    Mandant smallint NOT NULL,
+    Adresse int NULL,
+    Attribut int NULL,
+    BLZ varchar(255) NULL,
+    Konto varchar(255) NULL,
+    Matchcode varchar(255) NULL,
+    ZahlungStandard smallint NULL,
+    LastschriftStandard smallint NULL,
+    PRIMARY KEY (ID, Mandant)
+)
+GO
+-- 074 (MDE): the carrier user field of a sales document, stamped from the shipping method before save
+ALTER TABLE ELBELORVKBelege ADD USER_Spedition varchar(255) NULL
+GO
+-- 052 053 (sales-plan growth recalculation): the plan position's second quantity
+ALTER TABLE ELBELORArtikelplanungPositionen ADD MengeBasis1 decimal(19,6) NULL
+GO
+-- 003 053 (disposition history): the storage location of a stock row
+ALTER TABLE ELBELORLagerplatzbestaende ADD Lagerkennung varchar(255) NULL
+GO
+-- 003 053 (disposition history): document kinds that count for the disposition
+ALTER TABLE ELBELOREKBelegarten ADD Disposition smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD Disposition smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD Lieferwoche int NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD Lieferwoche int NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Einmalkunde smallint NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD A0Einmalkunde smallint NULL
+GO
+ALTER TABLE ELBELOREKBelege ADD A0Matchcode varchar(255) NULL
 GO

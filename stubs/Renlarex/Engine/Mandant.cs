@@ -95,6 +95,8 @@ namespace Renlarex.OfficeLine.Engine
 
         public short Id { get; }
         public GenericDevice MainDevice { get; }
+        /// <summary>The device as 124 names it (the main device).</summary>
+        public GenericDevice PrimaryDevice => MainDevice;
         public GenericDevice GlobalDevice => MainDevice;
         public MultiUserServiceMain MultiUserServiceMain { get; }
         /// <summary>The ERP's module licences of the company (none here: no option is licensed).</summary>
@@ -111,6 +113,8 @@ namespace Renlarex.OfficeLine.Engine
         }
     }
 
+    /// <remarks>An open company session: serializers (JSON of objects that hold it) write none of its members.</remarks>
+    [System.Runtime.Serialization.DataContract]
     public class Mandant : MandantBase
     {
         public Mandant(Session session, short id, GenericDevice device) : base(id, device, session.Credential.Name)
@@ -203,7 +207,7 @@ namespace Renlarex.OfficeLine.Engine
         public void SetPreference(string key, object value) => _preferences[key] = value;
 
         /// <summary>A stored preference of the user (USysUserPreferences: application, section, form, name); defaultValue when none.</summary>
-        public string GetPreference(string application, string section, string form, string name, string defaultValue)
+        public string GetPreference(string application, string section, string form, string name, string defaultValue = null)
         {
             var v = Mandant.MainDevice.Lookup.GetValue("Wert", "USysUserPreferences", PreferenceWhere(application, section, form, name));
             return v == null || v is DBNull ? defaultValue : Convert.ToString(v, CultureInfo.InvariantCulture);

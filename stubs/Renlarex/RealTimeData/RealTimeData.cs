@@ -69,6 +69,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string KeyValue { get => Name; set => Name = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
+        /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each.</summary>
+        public List<NamedParameter> ValueList { get; set; } = new List<NamedParameter>();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
@@ -80,6 +82,12 @@ namespace Renlarex.Shared.RealTimeData.Common
         public bool Remove(string name) => RemoveAll(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase)) > 0;
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
         public NamedParameter FromName(string name) => TryGetItem(name);
+
+        /// <summary>A data container handed back to the AppDesigner (083's proposals): one parameter named by the container's
+        /// type, its own properties as text (Name=Value;…).</summary>
+        public void Add(Renlarex.Core.Data.DataContainer container) =>
+            Add(new NamedParameter(container.GetType().Name, string.Join(";", container.GetType().GetProperties(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.DeclaredOnly)
+                .Select(p => p.Name + "=" + NamedParameter.ToText(p.GetValue(container))))));
 
         public void SetParameter(string name, object value)
         {
@@ -155,6 +163,8 @@ namespace Renlarex.OfficeLine.Engine
         protected Mandant Mandant { get; private set; }
         protected string FunctionName { get; private set; }
         protected Dictionary<string, object> MacroTempVars { get; } = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+        /// <summary>The call's own parameters as the AppDesigner passes them ("ID:=86;…", read with Expression.GetParameter).</summary>
+        public string CustomParam { get; set; }
 
         /// <summary>The screen's data the call works on (its child sets by name).</summary>
         protected Renlarex.Core.Data.DataContainer Data { get; private set; } = new Renlarex.Core.Data.DataContainer();

@@ -47,8 +47,22 @@ namespace Renlarex.Core.Data
             if (type == typeof(bool)) return (T)(object)Renlarex.Core.Tools.ConversionHelper.ToBoolean(v);
             return (T)Convert.ChangeType(v, type, System.Globalization.CultureInfo.InvariantCulture);
         }
+        // the typed reads of the conditions' RealTimeData (069)
+        public short GetInt16(string name) => GetValue<short>(name);
+        public int GetInt32(string name) => GetValue<int>(name);
+        /// <summary>The hidden, disabled and read-only fields and tags the answer carries to the client (069).</summary>
+        private Renlarex.Shared.SData.Syndication.RepresentationInformation _representation;
+        public Renlarex.Shared.SData.Syndication.RepresentationInformation GetRepresentationInformation() => _representation;
+        public void SetRepresentationInformation(Renlarex.Shared.SData.Syndication.RepresentationInformation info) => _representation = info;
         public bool TryGetValue(string name, out object value) => _fields.TryGetValue(name, out value);
         public void Fill(string name, object value) => _fields[name] = value;
+        // the typed fill and the child fill of the labels' RealTimeData (063)
+        public void Fill<T>(string name, object value) => _fields[name] = value == null || value is T ? value
+            : typeof(T) == typeof(string) ? Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)
+            : Convert.ChangeType(value, Nullable.GetUnderlyingType(typeof(T)) ?? typeof(T), System.Globalization.CultureInfo.InvariantCulture);
+        public void FillChild(string name, DataContainerSet child) => _children[name] = child;
+        /// <summary>The container as read: an added or changed container becomes an existing one.</summary>
+        public void AcceptChanges() { if (State == DataContainerState.New || State == DataContainerState.Update) State = DataContainerState.Existing; }
 
         public bool ContainsChild(string name) => _children.ContainsKey(name);
         public IEnumerable<KeyValuePair<string, object>> ChildEntries => _children;

@@ -5,10 +5,24 @@ namespace Renlarex.Core.Data
 {
     public class DataContainerSet : List<DataContainer>
     {
+        // the labels' RealTimeData (063): a container added to the set, the set taken as read
+        public void Fill(DataContainer container) => Add(container);
+        public void AcceptChanges() => ForEach(c => c.AcceptChanges());
     }
 
     /// <summary>A child table of typed containers.</summary>
     public class DataContainerSet<T> : List<T> where T : DataContainer
     {
+        /// <summary>Removes the containers that match (063).</summary>
+        public int Remove(System.Predicate<T> match) => RemoveAll(match);
+
+        /// <summary>The same containers as an untyped set (069 stores its typed child set as one).</summary>
+        public static implicit operator DataContainerSet(DataContainerSet<T> set)
+        {
+            if (set == null) return null;
+            var r = new DataContainerSet();
+            r.AddRange(set);
+            return r;
+        }
     }
 }

@@ -29,6 +29,8 @@ namespace Renlarex.Core.Tools
         public const int IdPpsTeilfertigmeldungKostenberechnungsArt = 59016;
         public const int IdPpsRueckmeldungenRuestzeiten = 59017;
 
+        /// <summary>The company's name (property 1, as the host runner writes it).</summary>
+        public string MandantBezeichnung => ConversionHelper.ToString(_manager.GetValue(1));
         public short AuftragsbearbeitungSequentielleSpeicherung { get => Get(IdAuftragsbearbeitungSequentielleSpeicherung, 0); set => _set[IdAuftragsbearbeitungSequentielleSpeicherung] = value; }
         public short LagerwirtschaftAuslagerungsmethode { get => Get(IdLagerwirtschaftAuslagerungsmethode, 10); set => _set[IdLagerwirtschaftAuslagerungsmethode] = value; }
         public short LagerwirtschaftEinlagerungsmethode { get => Get(IdLagerwirtschaftEinlagerungsmethode, 10); set => _set[IdLagerwirtschaftEinlagerungsmethode] = value; }
@@ -75,6 +77,9 @@ namespace Renlarex.Core.Tools
         /// <summary>The company's language (property 59020); without a row, "D".</summary>
         public string Sprache => ConversionHelper.ToString(_manager.GetValue(IdSprache) ?? "D");
         public const int IdBenutzernameBuchungenWarenwirtschaft = 59021;
+        public const int IdLaenderkennzeichen = 59022;
+        /// <summary>The company's country code (property 59022); without a row, "D".</summary>
+        public string Laenderkennzeichen => ConversionHelper.ToString(_manager.GetValue(IdLaenderkennzeichen) ?? "D");
         /// <summary>The user name under which merchandise postings are booked (default: the session's user).</summary>
         public string BenutzernameBuchungenWarenwirtschaft => _manager.GetValue(IdBenutzernameBuchungenWarenwirtschaft)?.ToString() ?? "sa";
 

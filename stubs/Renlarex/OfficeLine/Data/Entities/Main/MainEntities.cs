@@ -27,7 +27,11 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             EKBelegarten = new EKBelegartenTable(device);
             Kontokorrent = new EntityTable<KontokorrentItem>(device, "ELBELORKontokorrent", "Kto", "Mandant");
             Adressen = new EntityTable<AdressenItem>(device, "ELBELORAdressen", "Adresse", "Mandant");
+            BankverbindungenD = new EntityTable<BankverbindungenDItem>(device, "ELBELORBankverbindungenD", "ID", "Mandant");
             ArtikelLieferant = new EntityTable<ArtikelLieferantItem>(device, "ELBELORArtikelLieferant", "Lieferant", "Artikelnummer", "Mandant", "AuspraegungID");
+            // the key order of the host's GetItem: purchase (Mandant, VorID), sales (VorID, Mandant) (074)
+            EKVorgaenge = new EntityTable<EKVorgaengeItem>(device, "KHKEKVorgaenge", "Mandant", "VorID");
+            VKVorgaenge = new EntityTable<VKVorgaengeItem>(device, "KHKVKVorgaenge", "VorID", "Mandant");
             Dispostapel = new EntityTable<DispostapelItem>(device, "ELBELORDispoStapel", "Stapelkennung", "Stapeltyp", "Mandant");
             DispostapelPositionen = new EntityTable<DispostapelPositionenItem>(device, "ELBELORDispoStapelPositionen", "ID", "Mandant");
             Mandanten = new EntityTable<MandantenItem>(device, "ELBELORMandanten", "Mandant", "Eigenschaft", "Jahr", "PartnerId");
@@ -43,6 +47,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
             PpsFaBelegeAGPositionen = new EntityTable<PpsFaBelegeAGPositionenItem>(device, "ELBELORPpsFaBelegeAGPositionen", "BelAGPosID", "Mandant");
             PpsArbeitsgaenge = new EntityTable<PpsArbeitsgaengeItem>(device, "ELBELORPpsArbeitsgaenge", "Arbeitsgangnummer", "Mandant");
+            PpsArbeitsplaetze = new EntityTable<PpsArbeitsplaetzeItem>(device, "ELBELORPpsArbeitsplaetze", "Arbeitsplatznummer", "Mandant");
             PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
             Chargen = new PpsRessourcenTable<ChargenItem, ChargenSet>(device, "ELBELORChargen", "Mandant", "Artikel", "AuspraegungID", "Charge");
             PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
@@ -55,6 +60,13 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             AdressenBelegartenEMailZuordnung = new EntityTable<AdressenBelegartenEMailZuordnungItem>(device, "ELBELORAdressenBelegartenEMailZuordnung", "Mandant", "ID");
             Gruppen = new GruppenTable(device);
             EmailTexte = new EntityTable<EmailTexteItem>(device, "ELBELOREmailTexte", "Benutzer", "Sprache", "Belegart", "Mandant");
+            // 101
+            PpsDispostapel = new EntityTable<PpsDispostapelItem>(device, "ELBELORPpsDispoStapel", "Stapelkennung", "Mandant");
+            PpsDispostapelPositionen = new EntityTable<PpsDispostapelPositionenItem>(device, "ELBELORPpsDispoStapelPositionen", "ID", "Mandant");
+            DispostapelPositionenVerursacher = new PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet>(device, "ELBELORDispoStapelPositionenVerursacher", "Verursachertyp", "DispoPosID", "DispoPosTyp", "VerursacherID", "VerursacherSubID", "Mandant");
+            EKBelegePositionenBedarfVerursacher = new PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet>(device, "ELBELOREKBelegePositionenBedarfVerursacher", "Mandant", "BelPosID", "VerursacherID", "Verursachertyp");
+            PpsFaBelegeBedarfVerursacher = new PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet>(device, "ELBELORPpsFaBelegeBedarfVerursacher", "Mandant", "BelID");
+            VKVorgaengePositionen = new EntityTable<VKVorgaengePositionenItem>(device, "ELBELORVKVorgaengePositionen", "VorPosID", "Mandant");
         }
 
         public GenericDevice Adapter { get; }
@@ -63,6 +75,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<IVBelegeItem> IVBelege { get; }
         public IVBelegePositionenRepository IVBelegePositionen { get; }
         public EntityTable<LagerplaetzeItem> Lagerplaetze { get; }
+        public EntityTable<BankverbindungenDItem> BankverbindungenD { get; }
         public EntityTable<ArtikelItem> Artikel { get; }
         public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
         public EntityTable<LagerorteItem> Lagerorte { get; }
@@ -78,6 +91,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<KontokorrentItem> Kontokorrent { get; }
         public EntityTable<AdressenItem> Adressen { get; }
         public EntityTable<ArtikelLieferantItem> ArtikelLieferant { get; }
+        public EntityTable<EKVorgaengeItem> EKVorgaenge { get; }
+        public EntityTable<VKVorgaengeItem> VKVorgaenge { get; }
         public EntityTable<DispostapelItem> Dispostapel { get; }
         public EntityTable<DispostapelPositionenItem> DispostapelPositionen { get; }
         public EntityTable<MandantenItem> Mandanten { get; }
@@ -88,6 +103,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<PpsFaBelegePositionenItem> PpsFaBelegePositionen { get; }
         public EntityTable<PpsFaBelegeAGPositionenItem> PpsFaBelegeAGPositionen { get; }
         public EntityTable<PpsArbeitsgaengeItem> PpsArbeitsgaenge { get; }
+        public EntityTable<PpsArbeitsplaetzeItem> PpsArbeitsplaetze { get; }
         public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
@@ -103,6 +119,12 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<AdressenBelegartenEMailZuordnungItem> AdressenBelegartenEMailZuordnung { get; }
         public EntityTable<EmailTexteItem> EmailTexte { get; }
         public GruppenTable Gruppen { get; }
+        public EntityTable<PpsDispostapelItem> PpsDispostapel { get; }
+        public EntityTable<PpsDispostapelPositionenItem> PpsDispostapelPositionen { get; }
+        public PpsRessourcenTable<DispostapelPositionenVerursacherItem, DispostapelPositionenVerursacherSet> DispostapelPositionenVerursacher { get; }
+        public PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet> EKBelegePositionenBedarfVerursacher { get; }
+        public PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet> PpsFaBelegeBedarfVerursacher { get; }
+        public EntityTable<VKVorgaengePositionenItem> VKVorgaengePositionen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
     }
 }
