@@ -99,21 +99,3 @@ CREATE TABLE abaPpsRessourcenPosAnalysenMerkmale (
     [Timestamp] rowversion NULL
 )
 GO
--- First analysis of a batch from its article's characteristics (109 ChargeData calls it with @Aktiv = -1 when a batch
--- is saved): the characteristics of the article variant whose Aktiv matches, once per batch, each under a new AnalysenID.
-CREATE PROCEDURE abaspInsertAnalysenByArtikelAnalysen @Mandant smallint, @Artikelnummer varchar(255), @AuspraegungID int, @Charge varchar(255), @Aktiv smallint
-AS
-BEGIN
-    DECLARE @AnalysenID int
-    IF NOT EXISTS (SELECT 1 FROM dalnoViaAnalysen WHERE Mandant = @Mandant AND Artikelnummer = @Artikelnummer AND AuspraegungID = @AuspraegungID AND Charge = @Charge)
-    BEGIN
-        SELECT @AnalysenID = ISNULL(MAX(AnalysenID), 0) + 1 FROM dalnoViaAnalysen WHERE Mandant = @Mandant
-        INSERT INTO dalnoViaAnalysen (Mandant, Artikelnummer, AuspraegungID, Charge, AnalysenID, MerkmalID, Bezeichnung, MerkmalGruppe, Testmethode,
-            SollwertNum, ToleranzAbsolutMinNum, ToleranzAbsolutMaxNum, SollwertText, ToleranzAbsolutMinText, ToleranzAbsolutMaxText, SollwertDate, ToleranzAbsolutMinDate, ToleranzAbsolutMaxDate)
-        SELECT a.Mandant, a.Artikelnummer, a.AuspraegungID, @Charge, @AnalysenID + ROW_NUMBER() OVER (ORDER BY a.MerkmalID) - 1, a.MerkmalID, m.Bezeichnung, m.MerkmalGruppe, a.Testmethode,
-            a.SollwertNum, a.ToleranzAbsolutMinNum, a.ToleranzAbsolutMaxNum, a.SollwertText, a.ToleranzAbsolutMinText, a.ToleranzAbsolutMaxText, a.SollwertDate, a.ToleranzAbsolutMinDate, a.ToleranzAbsolutMaxDate
-        FROM abaArtikelAnalysenMerkmale a LEFT JOIN abaAnalysenMerkmale m ON m.Mandant = a.Mandant AND m.MerkmalID = a.MerkmalID
-        WHERE a.Mandant = @Mandant AND a.Artikelnummer = @Artikelnummer AND a.AuspraegungID = @AuspraegungID AND a.Aktiv = @Aktiv
-    END
-END
-GO
