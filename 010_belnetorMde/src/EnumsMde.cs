@@ -410,7 +410,9 @@ namespace belnetor.Mde
         Position = Artikel,
         EmptyPosition = InventurEmptyLagerplatz,
         // name of 074 (MdeBuildPpsGfm: the production order's reference number scanned as article line)
-        PpsReferenzNummer = Artikel
+        PpsReferenzNummer = Artikel,
+        // name of 062 (MDE labels)
+        Artikelposition = Artikel
     }
 
     /// <summary>

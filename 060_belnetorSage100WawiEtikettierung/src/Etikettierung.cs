@@ -185,7 +185,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         AdrBeleg = AdresseBelege,
         Werkstatt = WerkstattCafe,
         LieferscheineDirekt = LieferscheinRealtime,
-        Lieferscheine = BelegerfassungRealtime
+        Lieferscheine = BelegerfassungRealtime,
+        // names of the MDE labels (062): an unset print range, and the range of EK and VK documents (own value: its
+        // USysabaUser configuration and the general factor)
+        NotSet = None,
+        Both = 20
     }
 
     public enum EtikettTypen
@@ -205,7 +209,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         // names of the label screens (063): the article labels of the menu, goods receipt and delivery note
         Standard = Artikel,
         WareneingangEtikett = Artikel,
-        LieferscheinArtikelblatt = Artikel
+        LieferscheinArtikelblatt = Artikel,
+        // name of the MDE labels (062): lid label, read from the user's configuration (not the article's)
+        DeckelEtikett = 308
     }
 
     /// <summary>
@@ -220,7 +226,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         None = Keine,
         Chargen = Charge,
         SerialNumbers = Seriennummer,
-        Seriennr = Seriennummer
+        Seriennr = Seriennummer,
+        // name of the MDE labels (062)
+        NotSet = Keine
     }
 
     /// <summary>
@@ -242,7 +250,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         Kein = 0,
         Standard = 1,
         PosMengeFaktor = 2,
-        PosMenge = 3
+        PosMenge = 3,
+        // names of the MDE labels (062): label count = captured quantity; quantity times factor, no default count
+        EtikettMenge = PosMenge,
+        VerpackungsEinheit = PosMengeFaktor
     }
 
     public enum RFIDReaderHersteller

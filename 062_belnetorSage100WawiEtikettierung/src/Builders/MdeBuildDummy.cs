@@ -3,10 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 
 using belnetor.Mde;
-using belnetor.Mde.Erp.MdeBuilders;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Wawi.BusinessLogic;
 using belnetor.Sage100.Wawi.Etikettierung.BusinessLogic;
 using belnetor.Sage100.Wawi.Etikettierung.Data;
 using belnetor.Sage100.Wawi.Etikettierung.Entities;
@@ -319,8 +317,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Mde.Builders
                 AuspraegungId = posRef.Parent.AuspraegungID,
                 ChargeSerienNrModus = chargeSerienNrMode,
                 ChargeSerienNr = chargeSerienNr,
-                Chargenpflicht = posRef.Parent.Chargenpflicht ?? false,
-                Nachweispflicht = posRef.Parent.Nachweispflicht ?? false,
+                Chargenpflicht = posRef.Parent.Chargenpflicht ?? 0,
+                Nachweispflicht = posRef.Parent.Nachweispflicht ?? 0,
                 Dezimalstellenbasis = posRef.Parent.ArtikelItem.DezimalstellenBasis ?? 0,
                 Menge = menge,
                 Verfallsdatum = verfallsdatum ?? DateTime.MinValue,

@@ -117,6 +117,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RechnungAnsprechpartnerHandle { get; set; }
         public string VKRechnungsempfaenger { get; set; }
         public int VKA0AdressNummer { get; set; }
+        public int EKA0AdressNummer { get; set; }
         public int VKEinmalDebitorAdressNummer { get; set; }
         public bool VKIstA0Einmalkunde { get; set; }
         public bool VKIstInteressent { get; set; }
