@@ -172,6 +172,9 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             LoeschenNachAbfrage,  // delete after asking
             LoeschenDirekt,  // delete
             StandardLieferterminOderLoeschenDirekt,  // standard delivery date or delete
+            // names of the batch manager (AbfVerfuegbarkeitChargenManagerManager): an error, a delivery date
+            Fehlermeldung = LoeschenNachAbfrage,
+            Liefertermin = StandardLieferterminOderLoeschenDirekt,
         }
 
         /// <summary>

@@ -127,7 +127,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
                     // so a new run replaces them.
                     VerfuegbarkeitProtokollData.DeleteUnverarbeitet(Mandant, item.Artikelnummer, item.AuspraegungID);
 
-                    var abfBelegPositionen = BelegData.GetBelegeBeauftragendOffen(Mandant, item.Artikelnummer, item.AuspraegungID, belId);
+                    var abfBelegPositionen = DataAccess.BelegData.GetBelegeBeauftragendOffen(Mandant, item.Artikelnummer, item.AuspraegungID, belId);
                     RefreshBelege(item.ArtikelStructure, abfBelegPositionen.ToList());
 
                     item.DateDone = DateTime.Now;

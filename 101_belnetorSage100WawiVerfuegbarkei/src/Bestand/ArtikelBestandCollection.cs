@@ -37,6 +37,10 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand
         public decimal GetAvailableBestand(DateTime datum) => From(datum).Select(x => x.AvailableBestand).DefaultIfEmpty(0).Min();
 
         /// <summary>What can be produced on the date, taken the same way as GetAvailableBestand.</summary>
+        /// <summary>The quantity available from <paramref name="datum"/> on (whether one batch must hold it is the batch manager's matter).</summary>
+        public decimal VerfuegbarMenge(DateTime datum, bool oneChargePossible) => GetAvailableBestand(datum);
+        public bool IsVerfuegbar(decimal menge, DateTime datum, bool oneChargePossible) => VerfuegbarMenge(datum, oneChargePossible) >= menge;
+
         public decimal GetProducibleMenge(DateTime datum) => From(datum).Select(x => x.ProducibleBestand).DefaultIfEmpty(0).Min();
 
         /// <summary>A receipt from the date on: every row from the date on holds the quantity more.</summary>

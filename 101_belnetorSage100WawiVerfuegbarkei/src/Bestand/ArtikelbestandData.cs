@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
@@ -5,6 +6,7 @@ using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Shared.Data;
 using belnetor.Shared.Tools;
+using belnetor.Shared.Data.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
@@ -26,7 +28,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand
         /// Returns one entry per article, variant and calendar day, holding the summed load effect
         /// for that day; stock levels are filled in later by PrepareArtikelbestand.
         /// </summary>
-        public ArtikelBestandCollection GetDispoVerlauf(Mandant mandant, ArtikelStructure artikelStructure, int? ignoreBelIdRefBeleg, string standort)
+        public ArtikelBestandCollection GetDispoVerlauf(Mandant mandant, ArtikelStructure artikelStructure, int? ignoreBelIdRefBeleg, string standort = null)
         {
             //Datum bestimmen
             var lieferterminVorbestellung = GetLieferterminVorbestellung(mandant, artikelStructure.ArtikelItem, artikelStructure.AuspraegungId, ignoreBelIdRefBeleg);

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Linq;
 using System.Collections.Generic;

@@ -17,6 +17,10 @@ using belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers;
+using belnetor.Sage100.Wawi.Verfuegbarkeit.Sicherheitsbestand;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Shared.FromSage;
+using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Wawi.Tools;
 
@@ -158,7 +162,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
                 belegPosition.Artikelnummer, belegPosition.Positionsnummer, exception.Message);
 
             // Marks the line as failing whatever the CheckType, so later steps can find it.
-            belegPosition.UserProperties["USER_VerfuegbarkeitIstFehler"] = -1;
+            belegPosition.UserProperties["USER_VerfuegbarkeitIstFehler"].Value = -1;
             // Any other CheckType value only marks the line, with no message.
             switch (CheckType)
             {

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -23,6 +24,7 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Beleg = Renlarex.OfficeLine.Wawi.BelegEngine.Beleg;
 using BelegPosition = Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
 {

@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Linq;
 using belnetor.Sage100.Integration;

@@ -44,7 +44,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
             _ignoreBelIdRefBeleg = ignoreBelIdRefBeleg;
         }
 
-        internal ArtikelBestandCollection GetBestand(Mandant man, ArtikelStructure artStructure, string kunde, string belegkennzeichen, bool checkOcDate)
+        internal ArtikelBestandCollection GetBestand(Mandant man, ArtikelStructure artStructure, string kunde = "", string belegkennzeichen = "", bool checkOcDate = false)
         {
             // The key omits the variant, so variants of one item and characteristic share a single
             // cache entry.

@@ -18,7 +18,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
             _artikelCache = new Dictionary<string, ArtikelStructure>();
         }
 
-        public ArtikelStructure GetArtikelStructure(Mandant man, ArtikelItem artikel, int auspraegung, string variante, string standort, DateTime? liefertermin)
+        public ArtikelStructure GetArtikelStructure(Mandant man, ArtikelItem artikel, int auspraegung, string variante, string standort = null, DateTime? liefertermin = null)
         {
             var key = string.Format("{0}:{1}:{2}", artikel.Artikelnummer, auspraegung, variante);
             if (_artikelCache.ContainsKey(key)) return _artikelCache[key];

@@ -635,7 +635,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
 			return false; //neue Zeilen hatten noch nicht mitDispo gesetzt
 		}
 
-		internal static BedarfsDeckerRefItem GetBedarfsDeckerRefItem(this BelegPosition pos, bool load)
+		internal static BedarfsDeckerRefItem GetBedarfsDeckerRefItem(this BelegPosition pos, bool load = false)
 		{
 			string param = "abaVerfuegbarkeitBedarfsDeckerRef";
 			if (load)
@@ -649,7 +649,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
 			return null;
 		}
 
-		public static void SetBedarfsDeckerRefItem(this BelegPosition pos, BedarfsDeckerRefItem deckerRef, bool load)
+		public static void SetBedarfsDeckerRefItem(this BelegPosition pos, BedarfsDeckerRefItem deckerRef, bool load = false)
 		{
 			string param = "abaVerfuegbarkeitBedarfsDeckerRef";
 			if (load)

@@ -39,5 +39,21 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
                 break;
             }
         }
+
+        public static MengePositionItemCollection Clone(this MengePositionItemCollection aMengePosItemCollection)
+        {
+            var res = new MengePositionItemCollection();
+            res.AddRange(aMengePosItemCollection.Select(m => m.Clone()));
+            return res;
+        }
+
+        /// <summary>Keeps only <paramref name="menge"/> of the item (its first batches), e.g. to reserve that part of it.</summary>
+        public static void Peek(this MengePositionItem mengePosItem, decimal menge)
+        {
+            var part = mengePosItem.Pull(menge);
+            mengePosItem.MengeBasis = part.MengeBasis;
+            mengePosItem.Chargen = part.Chargen;
+            mengePosItem.Seriennummern = part.Seriennummern;
+        }
     }
 }

@@ -32,7 +32,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
         /// Adds grace days for the article through a database function; reverse is passed as a
         /// short. A null article number is sent as an empty string. Throws if no row comes back.
         /// </summary>
-        public static DateTime AddKarenzDays(this DateTime aDateTime, Mandant man, string artikelnummer, bool reverse)
+        public static DateTime AddKarenzDays(this DateTime aDateTime, Mandant man, string artikelnummer, bool reverse = false)
         {
             var cmd = man.MainDevice.GenericConnection.CreateSqlStringCommand("select dbo.talraVanGetLieferterminMitKarenztage(@Mandant, @Liefertermin, @Artikelnummer, @reverse)");
             cmd.AppendInParameter("Mandant", typeof(short), man.Id);

@@ -131,13 +131,13 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers
         /// The flag is stored as Int16 in the document GARRITIX properties; an absent parameter reads as
         /// false, any nonzero value as true.
         /// </summary>
-        public static bool GetBelegChangeLieferterminToLastPos(Beleg beleg)
+        public static bool GetBelegChangeLieferterminToLastPos(this Beleg beleg)
         {
             return beleg.GarritixProperties.ExistParameter("abaChangePosToLastTermin")
                 && beleg.GarritixProperties.ShortValues["abaChangePosToLastTermin"] != 0;
         }
 
-        public static void SetBelegChangeLieferterminToLastPos(Beleg beleg, bool flag)
+        public static void SetBelegChangeLieferterminToLastPos(this Beleg beleg, bool flag)
         {
             // True is stored as -1, false as 0.
             beleg.GarritixProperties.ShortValues["abaChangePosToLastTermin"] = (Int16)(flag ? -1 : 0);
@@ -146,13 +146,13 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers
         /// <summary>
         /// Same storage rule as the document flag, kept per line: absent or 0 means false.
         /// </summary>
-        public static bool GetBelegPositionFixterminGeaendert(BelegPosition pos)
+        public static bool GetBelegPositionFixterminGeaendert(this BelegPosition pos)
         {
             return pos.GARRITIXProperties.ExistParameter("abaVerfuegbarkeitFixterminGeaendert")
                 && pos.GARRITIXProperties.ShortValues["abaVerfuegbarkeitFixterminGeaendert"] != 0;
         }
 
-        public static void SetBelegPositionFixterminGeaendert(BelegPosition pos, bool flag)
+        public static void SetBelegPositionFixterminGeaendert(this BelegPosition pos, bool flag)
         {
             pos.GARRITIXProperties.ShortValues["abaVerfuegbarkeitFixterminGeaendert"] = (Int16)(flag ? -1 : 0);
         }

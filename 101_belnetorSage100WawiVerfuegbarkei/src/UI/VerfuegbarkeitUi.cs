@@ -18,6 +18,7 @@ using belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Properties;
 using Enums = belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
 using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Data.Entities.Pps;
 using Renlarex.OfficeLine.Data.Entities.Pps.Main;

@@ -64,6 +64,8 @@ namespace belnetor.Shared.FromSage
         Unbekannt = Undefined,
         ArtikelMengeneinheit = Verkaufsmenge,
         ATMENGEBASIS = Basismenge,
-        Bestellmenge = Lagermenge
+        Bestellmenge = Lagermenge,
+        // name of the availability check (101): the need of a production order position, in the stock unit
+        Bedarfsmenge = Lagermenge
     }
 }

@@ -48,7 +48,7 @@ namespace Renlarex.OfficeLine.Shared
 
         internal interface ITyped { void Remove(string key); }
 
-        public class TypedValues<T> : ITyped
+        public class TypedValues<T> : ParameterBagValueCollection<T>, ITyped
         {
             private readonly ParameterBag _bag;
             private readonly TypeCode _code;
@@ -60,7 +60,7 @@ namespace Renlarex.OfficeLine.Shared
                 _code = code;
             }
 
-            public T this[string key]
+            public override T this[string key]
             {
                 get => _values.TryGetValue(key, out var v) ? v : throw new KeyNotFoundException("Parameter '" + key + "' not found.");
                 set

@@ -17,6 +17,7 @@ using belnetor.Sage100.Integration.Telrirel.Dispostapel;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
 using belnetor.Sage100.Integration.Telrirel;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
 {

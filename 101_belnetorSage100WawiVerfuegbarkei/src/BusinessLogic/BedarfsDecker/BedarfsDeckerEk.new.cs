@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Telrirel;
 using belnetor.Sage100.Integration.Feiertage.BusinessLogic;
@@ -34,8 +35,8 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 // a fresh purchase line.
                 if (belPos.Handle > 0)
                 {
-                    bdref = Extensions.BelegExt.GetBedarfsDeckerRefItem(belPos, reinit: true) ??
-                            DataAccess.BedarfsDeckerRefData.GetBedarfsDeckerRefItem(man, belPos, reinit: true);
+                    bdref = Extensions.BelegExt.GetBedarfsDeckerRefItem(belPos, true) ??
+                            DataAccess.BedarfsDeckerRefData.GetBedarfsDeckerRefItem(man, belPos, true);
                     // An earlier purchase line is reused only when the stored reference was made
                     // in order mode.
                     if (bdref?.Mode == Enums.BedarfsdeckerModus.Bestellung)
@@ -62,7 +63,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 if (bdref != null)
                     lkParent.MengeBasis -= bdref.MengeBasis;
 
-                lkParent.RefreshMenge(refreshMengeInStueckeinheit: true);
+                lkParent.RefreshMenge(true);
 
                 // The delivery date is the purchase document date plus the replenishment time in
                 // working days, then shifted by the holiday calendar.
@@ -238,7 +239,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
             p.Initialize(Positionstyp.Artikelposition);
             p.SetArtikel(belPos.Artikelnummer, belPos.AuspraegungsHandle);
             p.MengeBasis = 0;
-            p.RefreshMenge(refreshMengeInStueckeinheit: true);
+            p.RefreshMenge(true);
 
             b.Positionen.Add(p);
 

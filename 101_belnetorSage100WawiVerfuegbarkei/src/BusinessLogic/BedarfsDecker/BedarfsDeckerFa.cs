@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using System;
 using System.Linq;
 using belnetor.Sage100.Wawi.Verfuegbarkeit.Entities;
@@ -50,7 +51,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
 				// ermitteln der letzten RefItem
 				if (belPos.Handle > 0)
 				{
-					item = BelegExt.GetBedarfsDeckerRefItem(belPos, true) ??
+					item = Extensions.BelegExt.GetBedarfsDeckerRefItem(belPos, true) ??
 						BedarfsDeckerRefData.GetBedarfsDeckerRefItem(man, belPos, true);
 
 					// wenn gefunden = FA holen

@@ -33,5 +33,7 @@ namespace Renlarex.OfficeLine.Engine
         public decimal ConvertToEigenwaehrung(decimal betrag, Waehrung fremdwaehrung, decimal kurs, int periode) => kurs == 0 ? betrag : betrag / kurs;
         public decimal ConvertToFremdwaehrung(decimal betrag, Waehrung fremdwaehrung, decimal kurs, int periode) => betrag * kurs;
         public bool IsFremdwaehrung(string kennzeichen, int periode) => !string.IsNullOrEmpty(kennzeichen) && !string.Equals(kennzeichen, Eigen(), StringComparison.OrdinalIgnoreCase);
-    }
+            /// <summary>The company's currencies known here (its own and EUR).</summary>
+        public System.Collections.Generic.IEnumerable<Waehrung> Waehrungen => new[] { GetWaehrung(Eigen()), WaehrungEUR };
+}
 }

@@ -43,6 +43,10 @@ namespace Renlarex.OfficeLine.Data.Entities
         Lagermengeneinheit = Lagermengenart,
         Handelsmengeneinheit = Handelsmengenart,
         Verpackungsmengeneinheit = Verpackungsmengenart,
-        ArtikelMengeneinheit = Handelsmengenart
+        ArtikelMengeneinheit = Handelsmengenart,
+        // names of the availability check (101)
+        Basismengeneinheit = Basismengenart,
+        HandelsEinheit = Handelsmengenart,
+        VerpackungsEinheit = Verpackungsmengenart
     }
 }

@@ -62,6 +62,17 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
         /// <summary>The value of the user-defined field <paramref name="name"/>.</summary>
         public object UserDefinedField(string name) => UserDefinedFields[name]?.Value;
+        /// <summary>The indexed UserDefinedField in the form C# callers write it (101); setting a field it does not have adds it.</summary>
+        public object get_UserDefinedField(string name) => UserDefinedField(name);
+        public void set_UserDefinedField(string name, object value)
+        {
+            var f = UserDefinedFields[name];
+            if (f == null) UserDefinedFields.Add(f = new UserDefinedField(name, name, 0, false, null, true, null));
+            f.Value = value;
+        }
+        /// <summary>Marks the order for deletion: its Save then deletes it (with its positions) instead of writing it.</summary>
+        public void Delete() => Deleted = true;
+        public bool Deleted { get; private set; }
         public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         /// <summary>Values the caller carries with the order (the host keeps them, nothing reads them).</summary>
         public ParameterBag Bag { get; set; } = new ParameterBag();
@@ -230,6 +241,18 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>Writes the head (quantities, dates, texts), the positions' target quantities and the originators back.</summary>
         public bool Save(bool mitUnterbaugruppen)
         {
+            if (Deleted)
+            {
+                if (BelegHandle != 0)
+                    foreach (var t in new[] { "ELBELORPpsFaBelegePositionen", "ELBELORPpsFaBelege" })
+                    {
+                        var dc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("DELETE FROM " + t + " WHERE Mandant = @man AND BelID = @id");
+                        dc.AppendInParameter("man", typeof(short), _mandant.Id);
+                        dc.AppendInParameter("id", typeof(int), BelegHandle);
+                        dc.ExecuteNonQuery();
+                    }
+                return true;
+            }
             // a new order (no BelID yet) is written first
             if (BelegHandle == 0 && !Create(mitUnterbaugruppen, false)) return false;
             var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelege SET Sollmenge = @soll, Fertigungmenge = @fert, Istmenge = @ist, Sollstarttermin = @start, Sollendtermin = @ende, "

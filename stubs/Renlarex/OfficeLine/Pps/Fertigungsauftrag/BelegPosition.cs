@@ -103,5 +103,9 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                                                                               + " AND BelPosID = " + BelegPositionsHandle + " ORDER BY Position, BelAGPosID"))
                 while (r.Read()) ArbeitsgangPositionen.Add(new ArbeitsgangPosition(r));
         }
-    }
+            // names of the availability check (101): the material's variant, the position number as shown
+        public string Variante { get; set; } = string.Empty;
+        public string PositionExtern => Position.ToString();
+        public string PositionExternAnzeige => Position.ToString();
+}
 }

@@ -362,6 +362,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return true;
         }
 
+        /// <summary>Sets the document's delivery date (101).</summary>
+        public void SetLiefertermin(DateTime liefertermin) => Liefertermin = liefertermin;
+        public bool Validate(bool mitPositionen) => Validate();
+
         public bool Validate()
         {
             if (Belegart == null) Errors.AppendError(25020, "Keine Belegart.");

@@ -19,6 +19,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     public class BelegPositionDataServiceTransfer
     {
         public bool VKZubehoerLoeschen { get; set; }
+        // offer a replacement article on entry (101)
+        public bool CheckErsatzArtikel { get; set; }
         public bool TextposLoeschen { get; set; }
         // frame-contract results (RahmenvertragsHelper of 013)
         public bool RahmenvertragMoeglich { get; set; }
@@ -151,7 +153,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Wkz => Parent?.Wkz;
         public decimal Gesamteigenmasse { get; set; }
         public decimal GesamtpreisInternBrutto { get; set; }
-        public decimal HandelsmengeBerechnung { get; set; }
+        public string HandelsmengeBerechnung { get; set; } = string.Empty;
         public string HandelsmengeDimensionen { get; set; } = string.Empty;
         public int Steuerperiode { get; set; }
         public decimal VKEinzelgewicht { get; set; }
@@ -173,7 +175,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public ParameterBag GARRITIXProperties { get; set; } = new ParameterBag();
         public ParameterBag Bag { get; } = new ParameterBag();
 
-        public void Initialize(Positionstyp positionstyp) => Positionstyp = positionstyp;
+        public bool Initialize(Positionstyp positionstyp)
+        {
+            Positionstyp = positionstyp;
+            return true;
+        }
 
         /// <summary>Sets the article; name and units come from the article master (ELBELORArtikel).
         /// False (with an error on the document) when the article does not exist.</summary>
@@ -312,6 +318,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Kostenstelle { get; set; } = string.Empty;
         public string Kostentraeger { get; set; } = string.Empty;
         public bool HatChargenPflicht { get; set; }
+        // members the availability check (101) reads: save state of the line (Neu/None until saved), variant, tax class,
+        // a purchase line with a delivery notice
+        public Renlarex.OfficeLine.Wawi.Tools.BelegSpeicherstatus Speicherstatus { get; set; }
+        public string Variante { get; set; } = string.Empty;
+        public short Steuerklasse { get; set; }
+        public bool EKHatLieferavis { get; set; }
         public bool HatLagerplatzzuordnung { get; set; }
         public bool HatArtikelLagerplatzzuordnung { get; set; }
         /// <summary>Sets the quantity kind with the trade and packaging conversion factors (074).</summary>

@@ -28,5 +28,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Remove(pos);
             DeleteCollection.Add(pos);
         }
-    }
+            /// <summary>Inserts at <paramref name="index"/> (-1: at the end), 101.</summary>
+        public void Insert(BelegPosition position, int index, bool vorher) => InsertWithoutNewHandle(position, index < 0 ? Count : index, vorher);
+}
 }

@@ -10,5 +10,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int VerursacherSubHandle { get; set; }
         public int ReferenzHandle { get; set; }
         public int ReferenzSubHandle { get; set; }
-    }
+            public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
+}
 }

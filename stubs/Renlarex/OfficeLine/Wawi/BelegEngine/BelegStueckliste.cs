@@ -52,5 +52,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal Roherloes { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal UmrechnungsfaktorLagerME { get; set; }
-    }
+            /// <summary>The base quantity as loaded (before this entry changed it), 101.</summary>
+        public decimal MengeBasisLoad { get; set; }
+}
 }

@@ -10,6 +10,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // the RENROZO batches (086) list posted documents
         Gebucht = Gespeichert,
         // name of the availability (101): a document being loaded (compared with the others, so a value of its own)
-        Loading = 3
+        Loading = 3,
+        // names of the availability (101): not saved yet; the print-posting mode (never checked)
+        None = Neu,
+        Buchdruck = 4
     }
 }

@@ -21,6 +21,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Position = Kundenauftragposition,
         Fertigungsauftrag = Kundenauftragposition,
         FaBelegeMaterial = FertigungsauftragPosition,
-        Artikel = None
+        Artikel = None,
+        // names of the availability check (101): an order of the ERP (sales), a production order
+        BestellungErp = Kundenauftragposition,
+        PPSAuftrag = FertigungsauftragPosition
     }
 }

@@ -71,5 +71,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         BestellungAuftragsbezogenNeu = Einkauf,
         // name of the conditions' RealTimeData (069): a customer invoice is a sales capture
         LiteraDebitorenRechnung = Verkauf,
+        // names of the availability check (101): pre-orders become sales documents; orders loaded for capacity booking
+        Wawi = Verkauf,
+        KapaVormerkung = Verkauf,
     }
 }

@@ -46,6 +46,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the reservation capture (043): article (material), wage (working time) and service positions
         Material = Artikel,
         Arbeitszeit = Lohn,
+        // names of the availability check (101): representatives of bill-of-material lines, production order levels
+        StueckVertreter = 24,
+        StrukturArtikelVertreter = 25,
+        FertigungsauftragStufe1 = 26,
+        FertigungsauftragStufe2 = 27,
         Serviceposition = Serviceartikel,
         // names of the reservation handlers (042)
         Kombinationsposition = Stkl,

@@ -35,6 +35,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         HandleStueckliste = Handelstückliste,
         Artikelstueckliste = Stueckliste,
         Kompontenliste = Makrostückliste,
-        Bestellstueckliste = OptionalZwangsweise
+        Bestellstueckliste = OptionalZwangsweise,
+        // names of the availability check (101): a production bill of materials, a kitting list
+        PpsStueckliste = 7,
+        KITTING = 8
     }
 }

@@ -27,5 +27,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public decimal UmrechnungsfaktorEKValue => UmrechnungsfaktorEK ?? 0m;
         public short DezimalstellenEKValue => DezimalstellenEK ?? 0;
         public short PreiseinheitEKValue => PreiseinheitEK ?? 0;
-    }
+            // members the availability check (101) reads
+        public string MengenberechnungEK { get; set; }
+        public short WiederbeschaffungszeitValue => Wiederbeschaffungszeit ?? 0;
+}
 }

@@ -7,7 +7,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Stueckliste { get; set; }
         public string Element { get; set; }
         public int AuspraegungID { get; set; }
-        public decimal Menge { get; set; }
+        public decimal? Menge { get; set; }
         public int Sortierung { get; set; }
     }
 }

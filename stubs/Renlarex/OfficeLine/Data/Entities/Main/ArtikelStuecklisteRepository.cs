@@ -19,5 +19,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
                     set.Add(new ArtikelStuecklisteItem { Stueckliste = r.GetString("Stueckliste"), Element = r.GetString("Element"), AuspraegungID = r.GetInt32("AuspraegungID"), Menge = r.GetDecimal("Menge"), Sortierung = r.GetInt32("Sortierung") });
             return set;
         }
+
+        /// <summary>The elements matching the clause (column = value, ANDed), 101.</summary>
+        public System.Collections.Generic.List<ArtikelStuecklisteItem> GetList(QueryParameterList clause)
+            => new EntityTable<ArtikelStuecklisteItem>(_device, "ELBELORArtikelStueckliste", "Mandant", "Stueckliste", "Sortierung").GetList(clause);
     }
 }

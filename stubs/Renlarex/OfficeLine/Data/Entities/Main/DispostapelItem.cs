@@ -19,5 +19,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public bool Mindestbestellmenge { get; set; }
         public int DispowocheValue => Dispowoche ?? 0;
         public int BestellwocheValue => Bestellwoche ?? 0;
-    }
+            // the batch holds demands with originators (101)
+        public bool Verursacher { get; set; }
+}
 }

@@ -54,5 +54,21 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short? ErloescodeLieferant { get; set; }
         public string Kostenstelle { get; set; }
         public string Kostentraeger { get; set; }
-    }
+            // members the availability check (101) reads and writes
+        public decimal? MengeBedarf { get; set; }
+        public decimal? MengeBasisBedarf { get; set; }
+        public short? Ursprungsart { get; set; }
+        public short? Steuercode { get; set; }
+        public string MengeEKBerechnung { get; set; }
+        public string MengeEKDimensionen { get; set; }
+        public int? RahmenvertragsID { get; set; }
+        public int? RavPosId { get; set; }
+        public string StapelkennungValue => Stapelkennung ?? string.Empty;
+        public DateTime BestellterminValue => Bestelltermin ?? default(DateTime);
+        public int BestellwocheValue => Bestellwoche ?? 0;
+        public short WiederbeschaffungszeitValue => Wiederbeschaffungszeit ?? 0;
+        public string WKzValue => WKz ?? string.Empty;
+        public decimal MengeValue => Menge ?? 0m;
+        public string LieferantValue => Lieferant ?? string.Empty;
+}
 }

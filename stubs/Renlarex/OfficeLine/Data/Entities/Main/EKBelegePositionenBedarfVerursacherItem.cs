@@ -8,5 +8,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int BelPosID { get; set; }
         public int VerursacherID { get; set; }
         public int Verursachertyp { get; set; }
-    }
+            // the originator's base quantity (101)
+        public decimal? MengeBasis { get; set; }
+        public decimal MengeBasisValue => MengeBasis ?? 0m;
+}
 }

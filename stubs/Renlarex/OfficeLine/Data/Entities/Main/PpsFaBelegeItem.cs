@@ -18,6 +18,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Bezeichnung2 { get; set; }
         public string Matchcode { get; set; }
         public bool IstBeendet { get; set; }
+        // the order is scheduled onto capacities (101)
+        public bool IstEingelastet { get; set; }
         // members the RENROZO batches (086) read: cost centre/unit, planned start, printed flag
         public string Kostenstelle { get; set; }
         public string Kostentraeger { get; set; }

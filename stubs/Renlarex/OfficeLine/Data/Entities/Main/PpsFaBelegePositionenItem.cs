@@ -10,5 +10,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Artikelnummer { get; set; }
         public int AuspraegungID { get; set; }
         public string RessourcenummerAPValue { get; set; }
-    }
+            // quantities the availability check (101) reads
+        public decimal? Fertigungmenge { get; set; }
+        public decimal? Istmenge { get; set; }
+        public decimal FertigungmengeValue => Fertigungmenge ?? 0m;
+        public decimal IstmengeValue => Istmenge ?? 0m;
+}
 }

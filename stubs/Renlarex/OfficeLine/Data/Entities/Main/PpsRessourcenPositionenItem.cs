@@ -9,5 +9,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Variante { get; set; }
         public int AuspraegungIDKopf { get; set; }
         public int Position { get; set; }
-    }
+            // members the availability check (101) reads: the resource (article) of the line, its variant and quantity
+        public string Ressourcenummer { get; set; }
+        public int? AuspraegungID { get; set; }
+        public decimal? Menge { get; set; }
+        public decimal? Umrechnungsfaktor { get; set; } = 1m;
+}
 }

@@ -11,5 +11,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? AuspraegungID { get; set; }
         public decimal? GGBestellt { get; set; }
         public decimal? GGGeliefert { get; set; }
-    }
+            public decimal GGBestelltValue => GGBestellt ?? 0m;
+        public decimal GGGeliefertValue => GGGeliefert ?? 0m;
+}
 }
