@@ -82,6 +82,8 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             Fertigungsauftrag,  // production order
             DispoStapelEinkauf,  // dispo stack purchase
             DispoStapelProduktion,   // dispo stack production
+            // name of the RealTimeData (128): the dialog's default, no coverer
+            Heute = KeinBedarfsdecker,
         }
 
         /// <summary>
@@ -97,6 +99,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             Save,
             PosEingabe,
             PosManualCheck,
+            // name of the GARRITIX handler (102) for BelegCheckEditPosition (76)
+            EditPosition = PosEingabe,
+            // names of the RealTimeData (128): the check after a transform
+            BeiPositionenausmengung = Transform,
+            Verfuegbarkeit = Transform,
         };
 
         /// <summary>
@@ -131,7 +138,10 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             /// </summary>
             Vorbereitet,
             Bestaetigt,
-            RecalcInErfassung
+            RecalcInErfassung,
+            // names of the RealTimeData (128): the macro saves, the entry recalculates
+            Execute = Bestaetigt,
+            InArbeit = RecalcInErfassung
         }
 
         /// <summary>
@@ -175,6 +185,14 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             // names of the batch manager (AbfVerfuegbarkeitChargenManagerManager): an error, a delivery date
             Fehlermeldung = LoeschenNachAbfrage,
             Liefertermin = StandardLieferterminOderLoeschenDirekt,
+            // names of the RealTimeData (128): no check, only a warning; the modes of USER_PruefeVerfuegbarkeitPosEingabe
+            Keine = KeinePruefung,
+            NurWarnung = Hinweismeldung,
+            PruefeVerfuegbarkeit = Hinweismeldung,
+            KeineVerfuegbarkeitNachliefertermin = LoeschenNachAbfrage,
+            KeineVerfuegbarkeitAufKompletteAnzahlAbgerundetNachliefertermin = LoeschenDirekt,
+            KeineVerfuegbarkeitNachlieferterminJahrweit = StandardLieferterminOderLoeschenDirekt,
+            KeineVerfuegbarkeitAufKompletteAnzahlAbgerundetNachlieferterminJahrweit = 5,
         }
 
         /// <summary>

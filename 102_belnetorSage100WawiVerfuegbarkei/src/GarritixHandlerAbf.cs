@@ -12,6 +12,8 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.OfficeLine.Wawi.ValidationEngine;
 using Position = Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition;
 

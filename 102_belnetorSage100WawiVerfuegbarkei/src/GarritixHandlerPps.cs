@@ -5,6 +5,7 @@ using belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
+using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.Customizing;
 

@@ -4,7 +4,6 @@ using System.Linq;
 using Renlarex.Core.MultiUser;
 using Renlarex.OfficeLine.Engine;
 using belnetor.Sage100.Integration;
-using belnetor.Sage100.Integration.Builders;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
 

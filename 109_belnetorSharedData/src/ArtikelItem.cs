@@ -14,6 +14,8 @@ namespace belnetor.Shared.Data
             get { return "Artikel"; }
         }
         public string Artikelnummer { get; set; }
+        // the article number as the availability handler (102) names it
+        public string EindeutigeArtikelnummer => Artikelnummer;
         public short Mandant { get; set; }
         public string Bezeichnung1 { get; set; }
         public string Bezeichnung2 { get; set; }

@@ -127,7 +127,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
 			beleg.PositionenArtikel().ForEach(p => ClearBedarfsdecker(p, false));
 		}
 
-		public static void ClearBedarfsdeckerRequest(BelegPosition belPos)
+		public static void ClearBedarfsdeckerRequest(this BelegPosition belPos)
 		{
 			if (belPos.GARRITIXProperties.ExistParameter("abaVerfuegbarkeitBedarfsdeckerRequest"))
 				belPos.GARRITIXProperties.RemoveParameter("abaVerfuegbarkeitBedarfsdeckerRequest");

@@ -245,7 +245,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
 			return beleg.Positionen.Where(x => x.Positionstyp == Positionstyp.Artikel);
 		}
 
-		public static IAbfVerfuegbarkeitManager GetVerfuegbarkeitManager(this Beleg beleg, Mandant mandant, short belPosChargenpflicht, bool manualCall, Enums.BelegCheckMode checkMode)
+		public static IAbfVerfuegbarkeitManager GetVerfuegbarkeitManager(this Beleg beleg, Mandant mandant, short belPosChargenpflicht = 0, bool manualCall = false, Enums.BelegCheckMode checkMode = Enums.BelegCheckMode.Save)
 		{
 			// No availability manager while the document is loading.
 			if (beleg.Speichermode == BelegSpeicherstatus.Loading)

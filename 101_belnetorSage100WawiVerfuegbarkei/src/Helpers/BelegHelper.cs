@@ -143,6 +143,30 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers
             beleg.GarritixProperties.ShortValues["abaChangePosToLastTermin"] = (Int16)(flag ? -1 : 0);
         }
 
+        /// <summary>The availability dialog's validate flag of the document, stored like ChangePosToLastTermin (128).</summary>
+        public static bool GetBelegMenuValidateLieferterminFlag(this Beleg beleg)
+        {
+            return beleg.GarritixProperties.ExistParameter(Constants.GarritixProperties.Beleg.MenuValidateLieferterminFlag)
+                && beleg.GarritixProperties.ShortValues[Constants.GarritixProperties.Beleg.MenuValidateLieferterminFlag] != 0;
+        }
+
+        public static void SetBelegMenuValidateLieferterminFlag(this Beleg beleg, bool flag)
+        {
+            beleg.GarritixProperties.ShortValues[Constants.GarritixProperties.Beleg.MenuValidateLieferterminFlag] = (Int16)(flag ? -1 : 0);
+        }
+
+        /// <summary>The line the entry marked as selected (bag value IsSelected, see VerfuegbarkeitUi); null when none is.</summary>
+        public static BelegPosition GetSelectedBelegPosition(this Beleg beleg)
+        {
+            return beleg.Positionen.FirstOrDefault(p => p.Bag.ExistParameter("IsSelected") && p.Bag.ShortValues["IsSelected"] != 0);
+        }
+
+        /// <summary>The check mode of the document type's field USER_PruefeVerfuegbarkeitPosEingabe (128).</summary>
+        public static Enums.PruefungVerfuegbarkeit GetPruefungVerfuegbarkeitFromPruefeVerfuegbarkeitPosEingabe(this Renlarex.OfficeLine.Engine.UserDefinedFieldCollection fields)
+        {
+            return (Enums.PruefungVerfuegbarkeit)fields[Constants.UserFields.BelegartVkPruefeVerfuegbarkeitPosEingabe].Value.ToInt16();
+        }
+
         /// <summary>
         /// Same storage rule as the document flag, kept per line: absent or 0 means false.
         /// </summary>

@@ -1,5 +1,6 @@
 using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Services;
 using System;
 using belnetor.Sage100.Integration.Logging;

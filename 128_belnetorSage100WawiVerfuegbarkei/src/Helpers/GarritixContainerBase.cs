@@ -1,5 +1,6 @@
 using System;
 using Renlarex.OfficeLine.Shared;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.Verfuegbarkeit.RealTimeData.Helpers
 {

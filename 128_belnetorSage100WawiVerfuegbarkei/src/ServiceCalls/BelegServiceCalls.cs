@@ -1,7 +1,8 @@
 using Renlarex.Core.Tools;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
-using belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
+using static belnetor.Sage100.Wawi.Verfuegbarkeit.Enums;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.OfficeLine.Shared.RealTimeData;

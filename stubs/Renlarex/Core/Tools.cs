@@ -20,6 +20,8 @@ namespace Renlarex.Core.Tools
         private static bool IsEmpty(object value) => IsNullValue(value) || (value is string s && s.Trim().Length == 0);
 
         public static string ToString(object value) => IsNullValue(value) ? string.Empty : Convert.ToString(value, CultureInfo.CurrentCulture);
+        /// <summary>ToString as an extension (128).</summary>
+        public static string ToStr(this object value) => ToString(value);
 
         /// <summary>RTF of an HTML text: tags dropped (a line break for br, p and div ends), entities decoded, as plain text in Arial 10.</summary>
         public static string HtmlToRtf(string html)

@@ -12,7 +12,9 @@ namespace Renlarex.OfficeLine.Shared
         Warning = 1,
         Error = 2,
         Failure = 3,
-        ApplicationStateSeverityCritical = Failure
+        ApplicationStateSeverityCritical = Failure,
+        // a failure that stops the process (102)
+        Stop = Failure
     }
 
     public class ApplicationStateInfoItem

@@ -29,6 +29,9 @@ namespace Renlarex.OfficeLine.Shared
         public TypedValues<DateTime> DateValues { get; }
 
         public IEnumerable<string> Keys => _types.Keys.ToList();
+        /// <summary>The rows of a list the bag belongs to and the current row (102).</summary>
+        public System.Data.DataTable Table { get; } = new System.Data.DataTable();
+        public int Position { get; set; }
         public bool Empty() => _types.Count == 0;
         public bool ExistParameter(string key) => _types.ContainsKey(key);
         public TypeCode GetParameterType(string key) => _types[key];

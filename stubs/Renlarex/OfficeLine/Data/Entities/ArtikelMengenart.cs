@@ -47,6 +47,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         // names of the availability check (101)
         Basismengeneinheit = Basismengenart,
         HandelsEinheit = Handelsmengenart,
-        VerpackungsEinheit = Verpackungsmengenart
+        VerpackungsEinheit = Verpackungsmengenart,
+        // the stock unit, as the availability handler (102) asks for the stock (batch) manager
+        Bestand = Lagermengenart
     }
 }

@@ -362,6 +362,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return true;
         }
 
+        /// <summary>The customer takes only complete deliveries (102).</summary>
+        public bool AllowOnlyCompleteDelivery { get; set; }
+        private static int _rangeUnique;
+        private int _handleRangeUnique;
+        /// <summary>A number of this document object (from <paramref name="range"/> on), unique in the session: a key for per-document values (102).</summary>
+        public int HandleRangeUnique(int range) => _handleRangeUnique != 0 ? _handleRangeUnique : (_handleRangeUnique = range + System.Threading.Interlocked.Increment(ref _rangeUnique));
         /// <summary>Sets the document's delivery date (101).</summary>
         public void SetLiefertermin(DateTime liefertermin) => Liefertermin = liefertermin;
         public bool Validate(bool mitPositionen) => Validate();

@@ -324,6 +324,14 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Variante { get; set; } = string.Empty;
         public short Steuerklasse { get; set; }
         public bool EKHatLieferavis { get; set; }
+        /// <summary>The delivery-status warnings of the line's article (e.g. blocked for delivery); the stand-in's articles carry
+        /// no delivery status, so there are none (102).</summary>
+        public string CheckLieferstatus(BelegPosition position) => string.Empty;
+        public string CheckLieferstatus(BelegPosition position, int mengeBasis, bool mitMeldung) => string.Empty;
+        /// <summary>Asks the user (message <paramref name="messageNumber"/> with its arguments); headless the question and the
+        /// default answer (yes) are written to the console like the engine's other questions (102).</summary>
+        public bool ConfirmMessage(int messageNumber, Renlarex.OfficeLine.Shared.AccessModus modus, params string[] args)
+            => new Renlarex.OfficeLine.Wawi.Basic.Message().DoMessageBox(messageNumber, string.Join(" ", args), 6) == 6;
         public bool HatLagerplatzzuordnung { get; set; }
         public bool HatArtikelLagerplatzzuordnung { get; set; }
         /// <summary>Sets the quantity kind with the trade and packaging conversion factors (074).</summary>

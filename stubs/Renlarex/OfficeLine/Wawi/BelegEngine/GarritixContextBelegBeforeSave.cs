@@ -14,5 +14,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public new Beleg Beleg { get; }
         /// <summary>Set by a handler: the engine does not save the document.</summary>
         public bool DoNotSave { get; set; }
+        /// <summary>Set by a handler: the text the engine shows when it does not save (102).</summary>
+        public string Message { get; set; }
     }
 }

@@ -74,5 +74,7 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the availability check (101): pre-orders become sales documents; orders loaded for capacity booking
         Wawi = Verkauf,
         KapaVormerkung = Verkauf,
+        // the order confirmation of the sales entry (128 checks holidays only for it)
+        Auftragsbestaetigung = 4020,
     }
 }

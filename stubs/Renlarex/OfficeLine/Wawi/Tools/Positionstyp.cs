@@ -51,6 +51,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         StrukturArtikelVertreter = 25,
         FertigungsauftragStufe1 = 26,
         FertigungsauftragStufe2 = 27,
+        // a production line of a sales document (128)
+        Fertigung = 28,
         Serviceposition = Serviceartikel,
         // names of the reservation handlers (042)
         Kombinationsposition = Stkl,

@@ -38,6 +38,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Bestellstueckliste = OptionalZwangsweise,
         // names of the availability check (101): a production bill of materials, a kitting list
         PpsStueckliste = 7,
-        KITTING = 8
+        KITTING = 8,
+        // a sub-group of a document's parts list, holding its own lines (128)
+        Untergruppe = 9
     }
 }
