@@ -82,7 +82,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
                          " FROM ELBELORArtikelVarianten av WHERE Mandant = @Mandant AND Artikelnummer = @artikelnummer AND AuspraegungID = @auspraegungId" +
                          " AND " + (doneDate != null ? "(USER_VerschiebungLieferterminDone IS NULL OR USER_VerschiebungLieferterminDone != @doneDate)" : "USER_VerschiebungLieferterminDone IS NOT NULL");
 
-            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId, doneDate });
+            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId, doneDate });
         }
 
         #endregion SetArtikelVerfuegbarkeitLieferdatum

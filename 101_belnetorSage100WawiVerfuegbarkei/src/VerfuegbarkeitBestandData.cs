@@ -27,14 +27,14 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             // never returned.
             const string sql = "select * from tAbaVerfuegbarkeitBestand with (readuncommitted) where Mandant = @Mandant and ConnId = @ConnId";
 
-            return mandant.MainDevice.Query<VerfuegbarkeitBestandItem>(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId });
+            return mandant.MainDevice.Query<VerfuegbarkeitBestandItem>(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId });
         }
 
         public static IEnumerable<VerfuegbarkeitBestandItem> Get(Mandant mandant, string artikelnummer, int auspraegungId)
         {
             string sql = "select * from tAbaVerfuegbarkeitBestand with (readuncommitted) where Mandant = @Mandant and ConnId = @ConnId and Artikelnummer = @artikelnummer and AuspraegungID = @auspraegungId";
 
-            return mandant.MainDevice.Query<VerfuegbarkeitBestandItem>(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId });
+            return mandant.MainDevice.Query<VerfuegbarkeitBestandItem>(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId });
         }
 
         #endregion Get
@@ -56,14 +56,14 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             const string sql = "SET DATEFORMAT dmy;" +
                          " delete from tAbaVerfuegbarkeitBestand where Mandant = @Mandant and (ConnID = @ConnId or isnull(Datum, Getdate()) <= Dateadd(D, -14, GetDate()))";
 
-            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId });
+            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId });
         }
 
         public static void Delete(Mandant mandant, string artikelnummer, int auspraegungId)
         {
             string sql = "delete from tAbaVerfuegbarkeitBestand where Mandant = @Mandant and ConnID = @ConnId and Artikelnummer = @artikelnummer and AuspraegungID = @auspraegungId";
 
-            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId });
+            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId });
         }
 
         #endregion Save, Delete
@@ -97,7 +97,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             if (checkLieferterminVerschiebung)
 	            sql += "  AND av.USER_VerschiebungLieferterminDone is null";
 
-            return mandant.MainDevice.Query<VerfuegbarkeitBestandItem>(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId });
+            return mandant.MainDevice.Query<VerfuegbarkeitBestandItem>(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId });
         }
 
         public static void ResetArtikelVerfuegbarkeitMenge(Mandant mandant, int maxId)
@@ -128,7 +128,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
                          " FROM ELBELORArtikelVarianten av WHERE Mandant = @Mandant AND Artikelnummer = @artikelnummer AND AuspraegungID = @auspraegungId" +
                          " AND ISNULL(USER_MengeVerfuegbarHeute,0) <> ISNULL(" + iifLieferdatum + ",0)";
             
-            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId });
+            mandant.MainDevice.Execute(sql, new { Mandant = mandant.Id, ConnId = mandant.MultiUserServiceMain.ConnectionId, artikelnummer, auspraegungId });
         }
 
         public static void SetArtikelVerfuegbarkeitMengeHSL(Mandant mandant)
