@@ -131,28 +131,52 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Helpers
         /// The flag is stored as Int16 in the document GARRITIX properties; an absent parameter reads as
         /// false, any nonzero value as true.
         /// </summary>
-        public static bool GetBelegChangeLieferterminToLastPos(Beleg beleg)
+        public static bool GetBelegChangeLieferterminToLastPos(this Beleg beleg)
         {
             return beleg.GarritixProperties.ExistParameter("abaChangePosToLastTermin")
                 && beleg.GarritixProperties.ShortValues["abaChangePosToLastTermin"] != 0;
         }
 
-        public static void SetBelegChangeLieferterminToLastPos(Beleg beleg, bool flag)
+        public static void SetBelegChangeLieferterminToLastPos(this Beleg beleg, bool flag)
         {
             // True is stored as -1, false as 0.
             beleg.GarritixProperties.ShortValues["abaChangePosToLastTermin"] = (Int16)(flag ? -1 : 0);
         }
 
+        /// <summary>The availability dialog's validate flag of the document, stored like ChangePosToLastTermin (128).</summary>
+        public static bool GetBelegMenuValidateLieferterminFlag(this Beleg beleg)
+        {
+            return beleg.GarritixProperties.ExistParameter(Constants.GarritixProperties.Beleg.MenuValidateLieferterminFlag)
+                && beleg.GarritixProperties.ShortValues[Constants.GarritixProperties.Beleg.MenuValidateLieferterminFlag] != 0;
+        }
+
+        public static void SetBelegMenuValidateLieferterminFlag(this Beleg beleg, bool flag)
+        {
+            beleg.GarritixProperties.ShortValues[Constants.GarritixProperties.Beleg.MenuValidateLieferterminFlag] = (Int16)(flag ? -1 : 0);
+        }
+
+        /// <summary>The line the entry marked as selected (bag value IsSelected, see VerfuegbarkeitUi); null when none is.</summary>
+        public static BelegPosition GetSelectedBelegPosition(this Beleg beleg)
+        {
+            return beleg.Positionen.FirstOrDefault(p => p.Bag.ExistParameter("IsSelected") && p.Bag.ShortValues["IsSelected"] != 0);
+        }
+
+        /// <summary>The check mode of the document type's field USER_PruefeVerfuegbarkeitPosEingabe (128).</summary>
+        public static Enums.PruefungVerfuegbarkeit GetPruefungVerfuegbarkeitFromPruefeVerfuegbarkeitPosEingabe(this Renlarex.OfficeLine.Engine.UserDefinedFieldCollection fields)
+        {
+            return (Enums.PruefungVerfuegbarkeit)fields[Constants.UserFields.BelegartVkPruefeVerfuegbarkeitPosEingabe].Value.ToInt16();
+        }
+
         /// <summary>
         /// Same storage rule as the document flag, kept per line: absent or 0 means false.
         /// </summary>
-        public static bool GetBelegPositionFixterminGeaendert(BelegPosition pos)
+        public static bool GetBelegPositionFixterminGeaendert(this BelegPosition pos)
         {
             return pos.GARRITIXProperties.ExistParameter("abaVerfuegbarkeitFixterminGeaendert")
                 && pos.GARRITIXProperties.ShortValues["abaVerfuegbarkeitFixterminGeaendert"] != 0;
         }
 
-        public static void SetBelegPositionFixterminGeaendert(BelegPosition pos, bool flag)
+        public static void SetBelegPositionFixterminGeaendert(this BelegPosition pos, bool flag)
         {
             pos.GARRITIXProperties.ShortValues["abaVerfuegbarkeitFixterminGeaendert"] = (Int16)(flag ? -1 : 0);
         }

@@ -43,6 +43,12 @@ namespace Renlarex.OfficeLine.Data.Entities
         Lagermengeneinheit = Lagermengenart,
         Handelsmengeneinheit = Handelsmengenart,
         Verpackungsmengeneinheit = Verpackungsmengenart,
-        ArtikelMengeneinheit = Handelsmengenart
+        ArtikelMengeneinheit = Handelsmengenart,
+        // names of the availability check (101)
+        Basismengeneinheit = Basismengenart,
+        HandelsEinheit = Handelsmengenart,
+        VerpackungsEinheit = Verpackungsmengenart,
+        // the stock unit, as the availability handler (102) asks for the stock (batch) manager
+        Bestand = Lagermengenart
     }
 }

@@ -75,5 +75,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         LiteraDebitorenRechnung = Verkauf,
         // name of the labels' RealTimeData (063): a sales document
         VK_Beleg = Verkauf,
+        // names of the availability check (101): pre-orders become sales documents; orders loaded for capacity booking
+        Wawi = Verkauf,
+        KapaVormerkung = Verkauf,
+        // the order confirmation of the sales entry (128 checks holidays only for it)
+        Auftragsbestaetigung = 4020,
     }
 }

@@ -35,6 +35,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         HandleStueckliste = Handelstückliste,
         Artikelstueckliste = Stueckliste,
         Kompontenliste = Makrostückliste,
-        Bestellstueckliste = OptionalZwangsweise
+        Bestellstueckliste = OptionalZwangsweise,
+        // names of the availability check (101): a production bill of materials, a kitting list
+        PpsStueckliste = 7,
+        KITTING = 8,
+        // a sub-group of a document's parts list, holding its own lines (128)
+        Untergruppe = 9
     }
 }
