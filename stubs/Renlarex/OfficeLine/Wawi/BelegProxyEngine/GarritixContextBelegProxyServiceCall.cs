@@ -14,9 +14,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
             ServiceCall = serviceCall;
         }
 
-        public Beleg Beleg { get; }
+        public Beleg Beleg { get; private set; }
         public string ServiceCall { get; }
         /// <summary>The parameters the client passed with the service call.</summary>
         public Renlarex.Shared.RealTimeData.Common.NamedParameters NamedParameters { get; set; } = new Renlarex.Shared.RealTimeData.Common.NamedParameters();
+
+        /// <summary>Replaces the context's document by a new one of the given kind and document type.</summary>
+        public void CreateNewBeleg(Renlarex.OfficeLine.Wawi.Tools.Erfassungsart erfassungsart, string kennzeichen, System.DateTime belegdatum, short belegjahr)
+        {
+            Beleg = new Beleg(Mandant, erfassungsart);
+            Beleg.Initialize(kennzeichen, belegdatum, belegjahr);
+        }
     }
 }

@@ -24,6 +24,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eink = Einkauf,
         Ausg = Verkauf,
         Keine = 0,
+        // names of the quick article entry (139): no kind, sales pre-invoicing capture, purchase order capture
+        Undefined = Keine,
+        VerkaufsBelegVorfaktura = Verkauf,
+        EinkaufsBelegBestellung = Einkauf,
         // batch costs (050): goods receipts are purchase documents, delivery notes sales documents
         WE = Einkauf,
         Wareneingangsbeleg = Einkauf,
