@@ -8,6 +8,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 
 using belnetor.Artikelschnellerfassung.valreLio;
+using belnetor.Artikelschnellerfassung.abaEnum;
 
 using belnetor.Sage100.Integration.Logging;
 

@@ -11,6 +11,8 @@ namespace Renlarex.Core.Data
         ReadOnly,
         Deleted = Delete,
         // name of the labels' RealTimeData (063): a container to be added
-        Added = New
+        Added = New,
+        // name of the quick-entry history (047): a container sent as read
+        Unchanged = Existing
     }
 }

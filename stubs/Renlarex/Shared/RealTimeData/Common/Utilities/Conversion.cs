@@ -25,6 +25,8 @@ namespace Renlarex.Shared.RealTimeData.Common.Utilities
         public static DateTime ToDateTime<T>(this T value, bool useCurrentCulture) => ConversionHelper.ToDateTime(value);
         public static string ToString(object value) => ConversionHelper.ToString(value);
         public static string ToString(object value, bool useCurrentCulture) => ConversionHelper.ToString(value, useCurrentCulture);
+        // the form the quick-entry data service (047) calls on a container value: as Renlarex.Core.Tools' ToString(trim)
+        public static string ToString<T>(this T value, bool trim) => Renlarex.Core.Tools.ConversionExtensions.ToString(value, trim);
         public static short ToDBBoolean(object value) => ConversionHelper.ToDBBoolean(value);
 
         /// <summary>True for a DateTime or a text that reads as a date.</summary>
