@@ -275,6 +275,12 @@ namespace RenlarexHost
                     // Aenderung=<what changed> (Positionsaenderung, default the unit)
                     return new GarritixContextBelegPositionProxyChangeArtikelposition(man, id, pos,
                         args.TryGetValue("Aenderung", out var ae) ? (Positionsaenderung)Enum.Parse(typeof(Positionsaenderung), ae) : Positionsaenderung.ArtikelpositionMengeneinheit);
+                case L.GARRITIX_Belegproxy_BeforeCreateBelegObjektWawi:
+                case L.GARRITIX_Belegproxy_AfterCreateBelegObjektWawi:
+                    // the create-document service calls (139): the client's values as Param.<name>=<value>
+                    var create = new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc4) ? sc4 : string.Empty);
+                    create.NamedParameters.AddRange(args.Where(a => a.Key.StartsWith("Param.", StringComparison.Ordinal)).Select(a => new Renlarex.Shared.RealTimeData.Common.NamedParameter(a.Key.Substring(6), a.Value)));
+                    return create;
                 case L.BelegProxyServiceCall:
                 case L.BelegProxyServiceCallCheckOnly:
                 case L.BelegServiceBeforeServiceCall:
@@ -290,6 +296,7 @@ namespace RenlarexHost
         /// <summary>After the handlers: a save event that passed saves the document; the document is printed.</summary>
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)
         {
+            if (ctx is GarritixContextBelegProxyServiceCall created && created.Beleg != null) beleg = created.Beleg; // a new document of the call (139)
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
