@@ -46,6 +46,31 @@ namespace Wawi3.Tests
             }
         }
 
+        // ASE-02 (through the form's data service, 047): GetItem of session 7 sends both history rows with their
+        // entered quantities; Save takes a quantity entered in the form back into the session's rows, keeping the others.
+        [Fact]
+        public void HistorieDataService_GetItemAndSave()
+        {
+            using (var man = Wawi3Database.Open(NewFile()))
+            {
+                var ds = new belnetor.Sage100.Wawi.Artikelschnellerfassung.RealTimeData.DataService.HistorieDataService();
+                ds.Initialize(man);
+                var request = new Renlarex.Core.Data.DataContainer();
+                request.Fill("ConnID", 7); request.Fill("HistorieModus", 0);
+                Renlarex.Core.Data.DataContainer data = ds.Execute(new DataServiceExecuteRequest { MethodName = "DataServiceExecuteGetItem", Data = request });
+                var rows = (Renlarex.Core.Data.DataContainerSet)data.GetChild("HistoriePositionenContainer");
+                Assert.Equal(2, Convert.ToInt32(data["Anzahl"]));
+                Assert.Equal(new[] { 12m, 0m }, rows.Select(r => Convert.ToDecimal(r["MengeEingabe"])).ToArray());
+
+                rows[1]["MengeEingabe"] = 3m;
+                data = ds.Execute(new DataServiceExecuteRequest { MethodName = "DataServiceExecuteSave", Data = data });
+                Assert.True(Convert.ToBoolean(data["IstDirty"]));
+                var manager = new belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic.HistorieManager(man, 7, belnetor.Artikelschnellerfassung.abaEnum.HistorieModus.None);
+                manager.Load();
+                Assert.Equal(new[] { 12m, 3m }, manager.HistoriePositionen.Select(p => p.MengeEingabe).ToArray());
+            }
+        }
+
         // ASE-04: the licence of app 12 (AppLibrary SecurityLicenseEdit): the licence library refuses it; the call logs the
         // refusal and answers with an empty text.
         [Fact]

@@ -22,7 +22,9 @@ namespace Renlarex.Shared.RealTimeData.Common.Utilities
         public static DateTime? ToNullableDateTime<T>(this T value, bool useCurrentCulture) => ToNullableDateTime(value);
         // the forms of 053 and the label screens (063) with the culture flag (the stand-in reads either culture)
         public static decimal ToDecimal<T>(this T value, bool useCurrentCulture) => ConversionHelper.ToDecimal(value);
-        public static DateTime ToDateTime<T>(this T value, bool useCurrentCulture) => ConversionHelper.ToDateTime(value);
+        // a date the data services send as text in the German form (dd.MM.yyyy, 047) is read as such
+        public static DateTime ToDateTime<T>(this T value, bool useCurrentCulture) =>
+            value is string s && DateTime.TryParseExact(s.Trim(), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out var d) ? d : ConversionHelper.ToDateTime(value);
         public static string ToString(object value) => ConversionHelper.ToString(value);
         public static string ToString(object value, bool useCurrentCulture) => ConversionHelper.ToString(value, useCurrentCulture);
         // the form the quick-entry data service (047) calls on a container value: as Renlarex.Core.Tools' ToString(trim)
