@@ -3266,3 +3266,43 @@ ALTER TABLE ELBELORVKBelege ADD A0Einmalkunde smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 057 058 (extended price entry): validity and decimals of price/discount lists, their articles, currencies
+ALTER TABLE ELBELORPreislisten ADD GueltigVon datetime NULL
+GO
+ALTER TABLE ELBELORPreislisten ADD GueltigBis datetime NULL
+GO
+ALTER TABLE ELBELORPreislisten ADD DezimalstellenPreis smallint NULL
+GO
+ALTER TABLE ELBELORPreislisten ADD Wkz varchar(3) NULL
+GO
+ALTER TABLE ELBELORRabattlisten ADD GueltigVon datetime NULL
+GO
+ALTER TABLE ELBELORRabattlisten ADD GueltigBis datetime NULL
+GO
+CREATE TABLE ELBELORPreislistenArtikel (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    ListeID int NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL DEFAULT 0,
+    AbMenge decimal(19,6) NOT NULL DEFAULT 0,
+    Einzelpreis decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORRabattlistenArtikel (
+    Mandant smallint NOT NULL,
+    ID int NOT NULL,
+    ListeID int NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL DEFAULT 0,
+    AbMenge decimal(19,6) NOT NULL DEFAULT 0,
+    Rabattsatz decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO
+CREATE TABLE ELBELORWaehrungen (
+    Wkz varchar(3) NOT NULL PRIMARY KEY,
+    Nks smallint NULL
+)
+GO

@@ -5,6 +5,7 @@ using belnetor.ErwKundLiefPflege.ErwPreiserfassung;
 using belnetor.Sage100.Integration.Data;
 using static belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung.abaEnum;
 using Renlarex.Core.Tools;
+using Renlarex.OfficeLine.Data.Entities;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;

@@ -104,6 +104,9 @@ namespace Renlarex.OfficeLine.Data
         /// <summary>Saves an entity item read or created through Entities (its own Save).</summary>
         public bool Save(Renlarex.OfficeLine.Data.Entities.EntityItem item) => item.Save();
 
+        /// <summary>How a number is taken (057 passes (short)Immediately as the third GetTan argument: one number, at once).</summary>
+        public enum TanMode : short { Immediately = 1 }
+
         public int GetTan(string name, short manId, int count = 1) => GetTan(GenericConnection.Connection, GenericConnection.Transaction, name, manId, count);
 
         public static int GetTan(IDbConnection conn, IDbTransaction trans, string name, short manId, int count = 1)

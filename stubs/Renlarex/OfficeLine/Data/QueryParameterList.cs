@@ -31,6 +31,12 @@ namespace Renlarex.OfficeLine.Data
 
         private readonly Dictionary<int, object> _upperBounds = new Dictionary<int, object>();
 
+        private readonly Dictionary<int, ClauseParameter> _clauseObjects = new Dictionary<int, ClauseParameter>();
+
+        /// <summary>The clauses as ClauseParameter objects; a Value2 set on one is the upper bound of its Between (057).</summary>
+        public List<ClauseParameter> ClauseParameters => Enumerable.Range(0, Count).Select(i => _clauseObjects.TryGetValue(i, out var c) ? c
+            : _clauseObjects[i] = new ClauseParameter(this[i].Key, this[i].Value, _upperBounds.TryGetValue(i, out var u) ? u : null, Comparison(i))).ToList();
+
         /// <summary>The sort columns, in the order added.</summary>
         public List<OrderByParameter> OrderByParameters { get; } = new List<OrderByParameter>();
 
@@ -53,7 +59,7 @@ namespace Renlarex.OfficeLine.Data
                 addParameter("p" + i, this[i].Value);
                 if (Comparison(i) == ClauseParameterComparisonType.Between)
                 {
-                    addParameter("p" + i + "b", _upperBounds.TryGetValue(i, out var upper) ? upper : null);
+                    addParameter("p" + i + "b", _clauseObjects.TryGetValue(i, out var clause) ? clause.Value2 : _upperBounds.TryGetValue(i, out var upper) ? upper : null);
                     parts.Add(tableAlias + this[i].Key + " BETWEEN @p" + i + " AND @p" + i + "b");
                 }
                 else parts.Add(tableAlias + this[i].Key + " " + Operator(Comparison(i)) + " @p" + i);

@@ -333,7 +333,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void ChangeMengeRAV(decimal menge) => Menge = menge;
         public bool HatSeriennummernPflicht { get; set; }
         public bool IstEinzelpreisManuell { get; set; }
-        public int Preiseinheit { get; set; }
+        public short Preiseinheit { get; set; }
         public int Preisquotient { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal VKRoherloes { get; set; }

@@ -52,5 +52,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public decimal Roherloes { get; set; }
         public short SeriennummernPflicht { get; set; }
         public decimal UmrechnungsfaktorLagerME { get; set; }
+        // article groups and the loaded base quantity of the component (057)
+        public string Artikelgruppe { get; set; } = string.Empty;
+        public string Hauptartikelgruppe { get; set; } = string.Empty;
+        public string Vaterartikelgruppe { get; set; } = string.Empty;
+        public decimal MengeBasisLoad => MengeBasis;
     }
 }

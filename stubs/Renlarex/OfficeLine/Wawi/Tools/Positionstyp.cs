@@ -59,6 +59,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         ArtikelOhneReferenz = Artikel,
         // names of the conditions' RealTimeData (069): bill-of-materials and variant articles
         Stücklistenartikel = Stkl,
-        Variantenartikel = Artikel
+        Variantenartikel = Artikel,
+        // name of the price entry (058): a text article line, kept apart from Artikel as its filter lists both
+        Textait = 29
     }
 }

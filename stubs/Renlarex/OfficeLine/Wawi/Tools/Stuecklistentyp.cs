@@ -35,6 +35,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         HandleStueckliste = Handelstückliste,
         Artikelstueckliste = Stueckliste,
         Kompontenliste = Makrostückliste,
-        Bestellstueckliste = OptionalZwangsweise
+        Bestellstueckliste = OptionalZwangsweise,
+        // name of the price entry (057): a line whose article is a trade kit, its components priced one by one
+        Stuecklistenartikel = Handelstückliste
     }
 }

@@ -48,6 +48,11 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             PpsFaBelegeAGPositionen = new EntityTable<PpsFaBelegeAGPositionenItem>(device, "ELBELORPpsFaBelegeAGPositionen", "BelAGPosID", "Mandant");
             PpsArbeitsgaenge = new EntityTable<PpsArbeitsgaengeItem>(device, "ELBELORPpsArbeitsgaenge", "Arbeitsgangnummer", "Mandant");
             PpsArbeitsplaetze = new EntityTable<PpsArbeitsplaetzeItem>(device, "ELBELORPpsArbeitsplaetze", "Arbeitsplatznummer", "Mandant");
+            // price and discount lists with their articles (057)
+            Preislisten = new EntityTable<PreislistenItem>(device, "ELBELORPreislisten", "Mandant", "ID");
+            Rabattlisten = new EntityTable<RabattlistenItem>(device, "ELBELORRabattlisten", "Mandant", "ID");
+            PreislistenArtikel = new PreislistenArtikelTable(device);
+            RabattlistenArtikel = new RabattlistenArtikelTable(device);
             PpsRessourcenkopf = new PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet>(device, "ELBELORPpsRessourcenKopf", "Mandant", "Artikelnummer", "Variante", "AuspraegungID");
             Chargen = new PpsRessourcenTable<ChargenItem, ChargenSet>(device, "ELBELORChargen", "Mandant", "Artikel", "AuspraegungID", "Charge");
             PpsRessourcenPositionen = new PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet>(device, "ELBELORPpsRessourcenPositionen", "Mandant", "Artikelnummer", "Variante", "AuspraegungIDKopf", "Position");
@@ -104,6 +109,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<PpsFaBelegeAGPositionenItem> PpsFaBelegeAGPositionen { get; }
         public EntityTable<PpsArbeitsgaengeItem> PpsArbeitsgaenge { get; }
         public EntityTable<PpsArbeitsplaetzeItem> PpsArbeitsplaetze { get; }
+        public EntityTable<PreislistenItem> Preislisten { get; }
+        public EntityTable<RabattlistenItem> Rabattlisten { get; }
+        public PreislistenArtikelTable PreislistenArtikel { get; }
+        public RabattlistenArtikelTable RabattlistenArtikel { get; }
         public PpsRessourcenTable<PpsRessourcenkopfItem, PpsRessourcenkopfSet> PpsRessourcenkopf { get; }
         public PpsRessourcenTable<PpsRessourcenPositionenItem, PpsRessourcenPositionenSet> PpsRessourcenPositionen { get; }
         public EntityTable<LagerplatzbuchungenItem> Lagerplatzbuchungen { get; }
