@@ -40,6 +40,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         PpsStueckliste = 7,
         KITTING = 8,
         // a sub-group of a document's parts list, holding its own lines (128)
-        Untergruppe = 9
+        Untergruppe = 9,
+        // name of the price entry (057): a line whose article is a trade kit, its components priced one by one
+        Stuecklistenartikel = Handelstückliste
     }
 }
