@@ -175,10 +175,11 @@ namespace RenlarexHost
                 case L.EKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 // the additional costs' transform events (184): a position loaded for the transform, the transformed
-                // document (BelID) after the transform with its source (QuellBelID; BelegAfterTransform itself builds 042's context)
+                // document (BelID) after the transform with its source (QuellBelID; the proxy context is 067's transform context too)
                 case L.BelegPositionLoadForTransform:
                 case L.BelegPositionVorsystemLoadForTransform:
                     return new GarritixContextBelegPosition(man, id, pos);
+                case L.BelegAfterTransform:
                 case L.BelegVorsystemAfterTransform:
                     var ursprung = new Beleg(man, beleg.Erfassungsart);
                     var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;

@@ -177,6 +177,22 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-06: the framework contract 9 is read with its user fields, so its cost slot 1 (freight 0.50) is found; an
+        // unknown contract gives none.
+        [Fact]
+        public void Rahmenvertrag_ReadsCostSlots()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var rav = belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.RahmenvertragData.Get(man, 9);
+                var slots = BasicFunctions.GetRahmenvertragZusatzkostenItems(man, rav);
+                Assert.Equal(new short[] { 1 }, slots.Keys.ToArray());
+                Assert.Equal("FRACHT", slots[1].Kostenart);
+                Assert.Equal(0.5m, slots[1].Betrag);
+                Assert.Null(belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.RahmenvertragData.Get(man, 99));
+            }
+        }
+
         /// <summary>The print handler of the additional costs on a print context of the goods receipt (connection 7).</summary>
         private static bool FirePrint(Mandant man, Beleg beleg, L list)
         {

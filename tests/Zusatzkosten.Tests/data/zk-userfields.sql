@@ -28,3 +28,7 @@ ALTER TABLE ELBELORRahmenvertrag ADD USER_Zk1Betrag decimal(19,6) NULL
 GO
 ALTER TABLE ELBELORRahmenvertrag ADD USER_Zk1Prozentsatz decimal(19,6) NULL
 GO
+-- the same fields as the ERP registers them for the contract's class "Rahmenvertrag" (108's RahmenvertragItem reads them by it)
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
+VALUES ('Rahmenvertrag', 'USER_Zk1Kostenart', 10, 'Zk1Kostenart', 20, -1, 0, 0, 0), ('Rahmenvertrag', 'USER_Zk1Betrag', 5, 'Zk1Betrag', 255, -1, 0, 0, 0), ('Rahmenvertrag', 'USER_Zk1Prozentsatz', 5, 'Zk1Prozentsatz', 255, -1, 0, 0, 0)
+GO
