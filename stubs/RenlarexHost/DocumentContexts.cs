@@ -183,7 +183,7 @@ namespace RenlarexHost
                 case L.BelegVorsystemAfterTransform:
                     var ursprung = new Beleg(man, beleg.Erfassungsart);
                     var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
-                    return new GarritixContextBelegProxyAfterTransform(beleg, qb, ursprung.Load(qb) ? ursprung : null);
+                    return new GarritixContextBelegProxyAfterTransform(id, beleg, qb, ursprung.Load(qb) ? ursprung : null);
                 case L.PelriroUebergabeVk:
                 case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period

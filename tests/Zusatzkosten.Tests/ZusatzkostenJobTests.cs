@@ -177,6 +177,28 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-02: the goods receipt taken over into an invoice (type EER takes the costs over): each position loaded for
+        // the transform brings the source's costs, after the transform their split lies on the new position.
+        [Fact]
+        public void Transform_CarriesCostsToFollowUpDocument()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var quelle = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, quelle)));
+                var ziel = new Beleg(man, Erfassungsart.Einkauf);
+                Assert.True(ziel.Transform(2, "EER", quelle.Belegdatum, quelle.Belegjahr, false, true));
+                ziel.AddBelegPositionen(2, true);
+                foreach (var pos in ziel.Positionen)
+                    Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBelegPosition(man, L.BelegPositionLoadForTransform, pos)));
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBelegProxyAfterTransform(L.BelegAfterTransform, ziel, 2, quelle)));
+                var kosten = BasicFunctions.GetBelegZusatzkosten(man, ziel);
+                Assert.Equal(new[] { "FRACHT", "ZOLL" }, kosten.Select(k => k.Kostenart).OrderBy(k => k).ToArray());
+                Assert.All(kosten.SelectMany(k => k.ZusatzkostenSplit), x => Assert.Equal(401, x.ParentPosInfo.PosHandleReferenz));
+                Assert.Equal(30m, kosten.SelectMany(k => k.ZusatzkostenSplit).Sum(x => x.BetragEW));
+            }
+        }
+
         // ZK-06: the framework contract 9 is read with its user fields, so its cost slot 1 (freight 0.50) is found; an
         // unknown contract gives none.
         [Fact]

@@ -28,3 +28,7 @@ GO
 INSERT INTO ELBELORRahmenvertrag (Id, Mandant, Typ, Matchcode, Artikelnummer, AuspraegungId, Kto, Rahmenmenge, Rahmenpreis, Wkz, USER_Zk1Kostenart, USER_Zk1Betrag, USER_Zk1Prozentsatz)
 VALUES (9, 1, 'EK', 'RV A-100', 'A-100', 0, 'K200', 1000, 0.25, 'EUR', 'FRACHT', 0.5, 0)
 GO
+-- the purchase invoice type EER: additional costs, taken over from the previous document on a transform (ZK-02)
+INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, Projekt, GG, GGBestellt, GGBestelltWirkung, GGGeliefert, GGGeliefertWirkung, Lagerbuchung, LagerbuchungWirkung, FibuUebergabe, USER_ZusatzkostenModus, USER_ZusatzkostenRueckstellungenModus, USER_ZusatzkostenWirkung, USER_UebernahmeZusatzkostenVorbeleg)
+VALUES ('EER', 'Rechnung', 0, 1, 0, 0, 0, 0, 0, 0, -1, 1, 0, 1, -1)
+GO

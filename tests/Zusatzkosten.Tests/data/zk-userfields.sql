@@ -32,3 +32,8 @@ GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
 VALUES ('Rahmenvertrag', 'USER_Zk1Kostenart', 10, 'Zk1Kostenart', 20, -1, 0, 0, 0), ('Rahmenvertrag', 'USER_Zk1Betrag', 5, 'Zk1Betrag', 255, -1, 0, 0, 0), ('Rahmenvertrag', 'USER_Zk1Prozentsatz', 5, 'Zk1Prozentsatz', 255, -1, 0, 0, 0)
 GO
+-- the document type's switch to take the costs over from the previous document on a transform (184)
+ALTER TABLE ELBELOREKBelegarten ADD USER_UebernahmeZusatzkostenVorbeleg smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeZusatzkostenVorbeleg smallint NULL
+GO

@@ -482,7 +482,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             foreach (var q in quelle.Positionen.Where(p => p.Positionstyp != Positionstyp.Textinformation))
             {
                 var p = q.CloneTo(this);
-                if (mitReferenz) p.HandleReferenz = q.Handle;
+                // the host keys a position taken over with its reference by "_" and the source's handle (108 finds it so)
+                if (mitReferenz) { p.HandleReferenz = q.Handle; p.CollectionKey = "_" + q.Handle; }
                 Positionen.Add(p);
             }
             Renumber();

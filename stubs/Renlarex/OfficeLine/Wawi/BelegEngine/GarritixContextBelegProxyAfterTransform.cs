@@ -15,6 +15,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Quellbeleg = quellbeleg;
         }
 
+        /// <summary>The context as the host fires it under another list (BelegAfterTransform, BelegVorsystemAfterTransform: 184, 067).</summary>
+        public GarritixContextBelegProxyAfterTransform(GarritixDefinitionManager.GarritixListId listId, Beleg zielbeleg, int quellbelegHandle, Beleg quellbeleg)
+            : base(zielbeleg.Mandant, listId, zielbeleg, quellbelegHandle)
+        {
+            Quellbeleg = quellbeleg;
+        }
+
         /// <summary>The document the target was made from (the source document).</summary>
         public Beleg UrsprungBeleg => Quellbeleg;
         public int UrsprungBelegHandle => QuellbelegHandle;
