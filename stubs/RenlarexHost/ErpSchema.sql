@@ -3266,3 +3266,6 @@ ALTER TABLE ELBELORVKBelege ADD A0Einmalkunde smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 050 (batch costs: the recalculated unit price of a material withdrawal written into its stock posting)
+ALTER TABLE ELBELORLagerplatzbuchungen ADD MEK decimal(19,6) NULL
+GO

@@ -159,6 +159,72 @@ namespace Chargenkosten.Tests
             return file;
         }
 
+        /// <summary>A company with the production order FA 5002 of chk-fa-seed.sql too.</summary>
+        private static string NewFaDatabase()
+        {
+            var file = NewPpsDatabase();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "chk-fa-seed.sql") });
+            return file;
+        }
+
+        // CHK-03: saving the production order FA 5002 (host runner, FA_SaveBeleg) calculates its batch costs (029's licence
+        // check answers true as written): the made batch P-2 costs its material, 10 of CH-2 at 5.00 for 5 pieces = 10.00 per
+        // piece, and the finish report gets that price.
+        [Fact]
+        public void FaSaveBeleg_CostsMadeBatchFromMaterial()
+        {
+            var db = NewFaDatabase();
+            Assert.Equal(0, Run(db, "garritix", "FA_SaveBeleg", "FaBelID=5002"));
+            using (var man = HostSession.Open(db))
+            {
+                var c = man.MainDevice.RealConnection;
+                Assert.Equal(10m, c.QueryFirst<decimal>("SELECT USER_EK FROM ELBELORChargen WHERE Artikel = 'F-100' AND Charge = 'P-2'"));
+                Assert.Equal(10m, c.QueryFirst<decimal>("SELECT USER_KostenMaterial FROM ELBELORChargen WHERE Artikel = 'F-100' AND Charge = 'P-2'"));
+                Assert.Equal(50m, c.QueryFirst<decimal>("SELECT IstGesamtpreis FROM ELBELORPpsRueckmeldungen WHERE RueckmeldungID = 9012"));
+            }
+        }
+
+        /// <summary>The production feedback <paramref name="id"/> as the PPS engine (188) loads it, handed to the batch costs'
+        /// handler under <paramref name="list"/> in the parameter bag, as the host fires the feedback events.</summary>
+        private static bool FireRueckmeldung(Mandant man, GarritixDefinitionManager.GarritixListId list, Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung rm)
+        {
+            GarritixDefinitionManager.Clear();
+            GarritixDefinitionManager.Register(new belnetor.Sage100.Wawi.Chargenkosten.GARRITIX.GarritixHandler());
+            var bag = new ParameterBag();
+            bag.ObjectValues["Rueckmeldung"] = rm;
+            return man.ExecuteGARRITIX(list, new Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag(bag));
+        }
+
+        // CHK-04: the cost tree of FA 5002 has the order itself as its root; calculated, its prices are written only when the
+        // calculations are saved (finish report 9012: 10.00). When the material feedback 9011 is deleted
+        // (FA_AfterRueckmeldungSave) its unit price is kept for the connection; CHK-03: the price event of the feedback entered
+        // again (FA_AfterCalcPreiseRueckmeldung) finds that price unchanged, so prices it from its batch CH-2 (5.00), and drops it.
+        [Fact]
+        public void FeedbackDeleteKeepsPriceForRecalculation()
+        {
+            using (var man = HostSession.Open(NewFaDatabase()))
+            {
+                var mgr = new AuftragKostenManager(man, new KostenConfig(man), null);
+                mgr.InitAuftrag(5002);
+                Assert.Equal(new[] { 5002 }, mgr.RootAuftraege.ToArray());
+                Assert.Equal(1, mgr.CalculateAuftrage(true));
+                Assert.Equal(0m, man.MainDevice.RealConnection.QueryFirst<decimal>("SELECT IstEinzelpreis FROM ELBELORPpsRueckmeldungen WHERE RueckmeldungID = 9012"));
+                mgr.SaveCalculations(true);
+                Assert.Equal(10m, man.MainDevice.RealConnection.QueryFirst<decimal>("SELECT IstEinzelpreis FROM ELBELORPpsRueckmeldungen WHERE RueckmeldungID = 9012"));
+
+                var rm = new Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung();
+                rm.Init(man);
+                Assert.True(rm.Load(9011, 0));
+                rm.EinzelpreisIst = 0.75m;
+                Assert.True(FireRueckmeldung(man, GarritixDefinitionManager.GarritixListId.FA_AfterRueckmeldungSave, rm));
+                var c = man.MainDevice.RealConnection;
+                Assert.Equal(0.75m, c.QueryFirst<decimal>("SELECT IstEinzelpreis FROM abatmpChargenPreisPPS WHERE RueckmeldungId = 9011"));
+                Assert.True(FireRueckmeldung(man, GarritixDefinitionManager.GarritixListId.FA_AfterCalcPreiseRueckmeldung, rm));
+                Assert.Equal(5m, rm.EinzelpreisIst);
+                Assert.Equal(0, c.QueryFirst<int>("SELECT COUNT(*) FROM abatmpChargenPreisPPS"));
+            }
+        }
+
         // CHK-07: the next level of batch CH-1 (macro InitChargenPreisNextLevel, production orders: type 7) is the batch
         // P-1 of F-100 that FA 5001 made from it, with its material and work costs per unit and in total; a call
         // without a connection writes nothing.
