@@ -4,7 +4,10 @@
 INSERT INTO ELBELORPpsRueckmeldungen (RueckmeldungID, Mandant, Artikelnummer, AuspraegungID, BelID, BelPosID, Typ, Menge, MengeGut, IstEinzelpreis, IstGesamtpreis, DatumZeitStart, BatchID)
 VALUES (9011, 1, 'A-100', 0, 5002, 50021, 2, 10, 10, 5, 50, '2026-12-17 08:00:00', 0), (9012, 1, 'F-100', 0, 5002, 50020, 6, 5, 5, 0, 0, '2026-12-17 08:00:00', 0)
 GO
-INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, BatchID, Charge, Menge) VALUES (1, 9011, 0, 'CH-2', 10), (1, 9012, 0, 'P-2', 5)
+-- both booked without a stock place (PlatzID 0), with their batches
+INSERT INTO ELBELORPpsRueckmeldungenLager (Mandant, RueckmeldungID, BatchID, SplitIndex, PlatzID, Menge, LagerbuchungID, KZBestandBuchen) VALUES (1, 9011, 0, 0, 0, 10, 0, 0), (1, 9012, 0, 0, 0, 5, 0, 0)
+GO
+INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, BatchID, PlatzID, BestandsID, Charge, Menge) VALUES (1, 9011, 0, 0, 0, 'CH-2', 10), (1, 9012, 0, 0, 0, 'P-2', 5)
 GO
 INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, USER_EK) VALUES (1, 'F-100', 0, 'P-2', 0)
 GO
