@@ -29,6 +29,14 @@ namespace RenlarexHost
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
+            // the booking automat's transaction events (184): Tan=<n>, a reversal's new number Tan2=<n>; the deleted
+            // transaction comes without its booking (deleted from the journal)
+            if (args.TryGetValue("Tan", out var tanText) && (id == L.TransaktionDelete || id == L.TransaktionReverse))
+            {
+                var tan = int.Parse(tanText, CultureInfo.InvariantCulture);
+                return id == L.TransaktionReverse ? (GarritixContextEngine)new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTanTan2(man, id, tan, args.TryGetValue("Tan2", out var tan2) ? int.Parse(tan2, CultureInfo.InvariantCulture) : 0)
+                                                  : new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man), tan);
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)

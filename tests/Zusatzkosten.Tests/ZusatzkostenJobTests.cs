@@ -199,6 +199,20 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-04: deleting a transaction from the journal (host runner, TransaktionDelete) is refused while accrual or
+        // dissolution bookings of the additional costs carry its number; one without them is deleted. Reversing a
+        // transaction that was never saved fails on loading it.
+        [Fact]
+        public void TransaktionDelete_RefusedWithAccrualBookings()
+        {
+            var db = NewDatabase();
+            using (var man = HostSession.Open(db))
+                man.MainDevice.RealConnection.Execute("INSERT INTO abaZusatzkostenRueckstellungsBuchungen (Mandant, Kreditor, FibuTan, IstRueckstellung) VALUES (1, 'K200', 77, -1)");
+            Assert.NotEqual(0, Run(db, "garritix", "TransaktionDelete", "Tan=77"));
+            Assert.Equal(0, Run(db, "garritix", "TransaktionDelete", "Tan=78"));
+            Assert.NotEqual(0, Run(db, "garritix", "TransaktionReverse", "Tan=79", "Tan2=80"));
+        }
+
         // ZK-06: the framework contract 9 is read with its user fields, so its cost slot 1 (freight 0.50) is found; an
         // unknown contract gives none.
         [Fact]
