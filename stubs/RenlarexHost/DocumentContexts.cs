@@ -29,6 +29,14 @@ namespace RenlarexHost
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
+            // the booking automat's transaction events (184): Tan=<n>, a reversal's new number Tan2=<n>; the deleted
+            // transaction comes without its booking (deleted from the journal)
+            if (args.TryGetValue("Tan", out var tanText) && (id == L.TransaktionDelete || id == L.TransaktionReverse))
+            {
+                var tan = int.Parse(tanText, CultureInfo.InvariantCulture);
+                return id == L.TransaktionReverse ? (GarritixContextEngine)new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTanTan2(man, id, tan, args.TryGetValue("Tan2", out var tan2) ? int.Parse(tan2, CultureInfo.InvariantCulture) : 0)
+                                                  : new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man), tan);
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -175,14 +183,15 @@ namespace RenlarexHost
                 case L.EKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 // the additional costs' transform events (184): a position loaded for the transform, the transformed
-                // document (BelID) after the transform with its source (QuellBelID; BelegAfterTransform itself builds 042's context)
+                // document (BelID) after the transform with its source (QuellBelID; the proxy context is 067's transform context too)
                 case L.BelegPositionLoadForTransform:
                 case L.BelegPositionVorsystemLoadForTransform:
                     return new GarritixContextBelegPosition(man, id, pos);
+                case L.BelegAfterTransform:
                 case L.BelegVorsystemAfterTransform:
                     var ursprung = new Beleg(man, beleg.Erfassungsart);
                     var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
-                    return new GarritixContextBelegProxyAfterTransform(beleg, qb, ursprung.Load(qb) ? ursprung : null);
+                    return new GarritixContextBelegProxyAfterTransform(id, beleg, qb, ursprung.Load(qb) ? ursprung : null);
                 case L.PelriroUebergabeVk:
                 case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period

@@ -3306,3 +3306,6 @@ CREATE TABLE ELBELORWaehrungen (
     Nks smallint NULL
 )
 GO
+-- 050 (batch costs: the recalculated unit price of a material withdrawal written into its stock posting)
+ALTER TABLE ELBELORLagerplatzbuchungen ADD MEK decimal(19,6) NULL
+GO

@@ -177,6 +177,58 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-02: the goods receipt taken over into an invoice (type EER takes the costs over): each position loaded for
+        // the transform brings the source's costs, after the transform their split lies on the new position.
+        [Fact]
+        public void Transform_CarriesCostsToFollowUpDocument()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var quelle = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, quelle)));
+                var ziel = new Beleg(man, Erfassungsart.Einkauf);
+                Assert.True(ziel.Transform(2, "EER", quelle.Belegdatum, quelle.Belegjahr, false, true));
+                ziel.AddBelegPositionen(2, true);
+                foreach (var pos in ziel.Positionen)
+                    Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBelegPosition(man, L.BelegPositionLoadForTransform, pos)));
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBelegProxyAfterTransform(L.BelegAfterTransform, ziel, 2, quelle)));
+                var kosten = BasicFunctions.GetBelegZusatzkosten(man, ziel);
+                Assert.Equal(new[] { "FRACHT", "ZOLL" }, kosten.Select(k => k.Kostenart).OrderBy(k => k).ToArray());
+                Assert.All(kosten.SelectMany(k => k.ZusatzkostenSplit), x => Assert.Equal(401, x.ParentPosInfo.PosHandleReferenz));
+                Assert.Equal(30m, kosten.SelectMany(k => k.ZusatzkostenSplit).Sum(x => x.BetragEW));
+            }
+        }
+
+        // ZK-04: deleting a transaction from the journal (host runner, TransaktionDelete) is refused while accrual or
+        // dissolution bookings of the additional costs carry its number; one without them is deleted. Reversing a
+        // transaction that was never saved fails on loading it.
+        [Fact]
+        public void TransaktionDelete_RefusedWithAccrualBookings()
+        {
+            var db = NewDatabase();
+            using (var man = HostSession.Open(db))
+                man.MainDevice.RealConnection.Execute("INSERT INTO abaZusatzkostenRueckstellungsBuchungen (Mandant, Kreditor, FibuTan, IstRueckstellung) VALUES (1, 'K200', 77, -1)");
+            Assert.NotEqual(0, Run(db, "garritix", "TransaktionDelete", "Tan=77"));
+            Assert.Equal(0, Run(db, "garritix", "TransaktionDelete", "Tan=78"));
+            Assert.NotEqual(0, Run(db, "garritix", "TransaktionReverse", "Tan=79", "Tan2=80"));
+        }
+
+        // ZK-06: the framework contract 9 is read with its user fields, so its cost slot 1 (freight 0.50) is found; an
+        // unknown contract gives none.
+        [Fact]
+        public void Rahmenvertrag_ReadsCostSlots()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var rav = belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.RahmenvertragData.Get(man, 9);
+                var slots = BasicFunctions.GetRahmenvertragZusatzkostenItems(man, rav);
+                Assert.Equal(new short[] { 1 }, slots.Keys.ToArray());
+                Assert.Equal("FRACHT", slots[1].Kostenart);
+                Assert.Equal(0.5m, slots[1].Betrag);
+                Assert.Null(belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.RahmenvertragData.Get(man, 99));
+            }
+        }
+
         /// <summary>The print handler of the additional costs on a print context of the goods receipt (connection 7).</summary>
         private static bool FirePrint(Mandant man, Beleg beleg, L list)
         {
