@@ -29,6 +29,19 @@ namespace RenlarexHost
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
+            // the inventory events (074, 020): ZaehlisteId=<count list>, the take-over on today's count date
+            if (args.TryGetValue("ZaehlisteId", out var zl))
+            {
+                var zaehliste = int.Parse(zl, CultureInfo.InvariantCulture);
+                switch (id)
+                {
+                    case L.BeforeInventurUebernahme:
+                        return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, id, zaehliste, new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, DateTime.Today, (short)DateTime.Today.Year));
+                    case L.AfterInventurUebernahme: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurUebernahme(man, id, zaehliste);
+                    case L.AfterInventurDelete: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurDelete(man, id, zaehliste);
+                    case L.WawiInventurHistorieAfterInsert: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextWawiInventurHistorieAfterInsert(man, id, zl);
+                }
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -290,6 +303,7 @@ namespace RenlarexHost
         /// <summary>After the handlers: a save event that passed saves the document; the document is printed.</summary>
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)
         {
+            if (ctx is Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme iu && iu.Inventur.Errors.NumberOfErrors > 0) Console.WriteLine("Inventur errors:\n" + iu.Inventur.Errors.GetDescriptionSummary());
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))

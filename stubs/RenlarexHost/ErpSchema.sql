@@ -3266,3 +3266,16 @@ ALTER TABLE ELBELORVKBelege ADD A0Einmalkunde smallint NULL
 GO
 ALTER TABLE ELBELOREKBelege ADD A0Matchcode varchar(255) NULL
 GO
+-- 074 015 (MDE inventory): who counted a count-list line, on which device and when; copied into the history lines
+ALTER TABLE KHKIVBelegePositionen ADD USER_MDEZeit datetime NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD USER_MDEBearbeiter varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD USER_MDEGeraetName varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEZeit datetime NULL
+GO
+ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
+GO

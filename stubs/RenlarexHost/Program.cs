@@ -150,7 +150,7 @@ namespace RenlarexHost
                 foreach (var kv in Pairs(args.Skip(1))) bag.StringValues[kv.Key] = kv.Value;
                 // a document event gets its document context; another list id whose context the host builds from the bag
                 // (a context type with a static FromBag(Mandant, ParameterBag)) gets that one
-                var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man)
+                var ctx = id == GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant || id == GarritixDefinitionManager.GarritixListId.AfterOpenMandant ? new GARRITIXContextAfterOpenMandant(man, id)
                           : DocumentContexts.Create(man, id, Pairs(args.Skip(1)), ref beleg)
                             ?? typeof(GarritixContextEngine).Assembly.GetTypes().Where(t => typeof(GarritixContextEngine).IsAssignableFrom(t))
                                    .Select(t => t.GetMethod("FromBag", BindingFlags.Public | BindingFlags.Static, null, new[] { typeof(Mandant), typeof(ParameterBag) }, null))

@@ -252,6 +252,8 @@ namespace Renlarex.OfficeLine.Engine
     public class GARRITIXContextAfterOpenMandant : GarritixContextEngine
     {
         public GARRITIXContextAfterOpenMandant(Mandant mandant) : base(mandant, GarritixDefinitionManager.GarritixListId.vl_AfterOpenMandant) { }
+        // the company-opened event under the number 074 switches on (AfterOpenMandant, 393)
+        public GARRITIXContextAfterOpenMandant(Mandant mandant, GarritixDefinitionManager.GarritixListId listId) : base(mandant, listId) { }
     }
 
     public class UserDefinedField

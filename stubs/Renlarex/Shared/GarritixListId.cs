@@ -2,7 +2,8 @@
 // that switch on the number (061) find their events under the host's numbers: 99 feedback saved, 109 stock booking,
 // 186/187 document service call, 224/225 container to document, 226/227 document to container, 384/388/390 production order;
 // the reservation handlers (042): 57 sales document loaded, 63 before save, 83 position deleted, 105 offer position taken
-// over, 167 document proxy loaded, 207 proxy after transform.
+// over, 167 document proxy loaded, 207 proxy after transform; the MDE handlers (074, 020): 393 company opened, 15 purchase
+// document before save, 140/141 before/after count list take-over, 266 count list deleted, 500 count history written.
 namespace Renlarex.OfficeLine.Shared.Customizing
 {
     public partial class GarritixDefinitionManager
@@ -15,7 +16,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             Adressen_Lookup = 4,
             AenderungVonBuchungsdatum = 5,
             AfterFibuUebergabe = 6,
-            AfterOpenMandant = 7,
+            AfterOpenMandant = 393,
             AfterPelriroUebergabe = 8,
             Angebot_nach_Übernehmen = 9,
             Applikator_Import_Paletten = 10,
@@ -23,7 +24,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             Applikator_Import_Paletten_vor = 12,
             AufArtikelposition = 13,
             AufAuftragPos = 14,
-            AuftragPositionDropBefore = 15,
+            AuftragPositionDropBefore = 189,
             AutoSerializer = 16,
             Bankverbindungen_Angelegt = 17,
             Bankverbindungen_Lookup = 18,
@@ -148,8 +149,8 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             BelegeVkToLs = 137,
             BelegpositionAfterCopy = 138,
             BelegpositionAfterCopy2HBelege = 139,
-            BelegpositionAfterDelete = 140,
-            BelegpositionAfterSetArtikelAnzahl = 141,
+            BelegpositionAfterDelete = 410,
+            BelegpositionAfterSetArtikelAnzahl = 411,
             BelegpositionAfterSetMenge = 142,
             BelegpositionAfterTransform = 143,
             BelegpositionCopyValuesAKV = 144,
@@ -197,7 +198,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             EKBelegDelete = 310,
             EKBelegPositionProxyBelegPositionToContainerPosition = 90,
             EKBelegPositionProxyContainerPositionToBelegPosition = 188,
-            EKBelegSave = 189,
+            EKBelegSave = 15,
             EkBelegAfterPreSave = 190,
             EkBelegAfterSave = 191,
             EkBelegPositionBeforeSetArtikel = 192,
@@ -279,7 +280,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             PrintEKFusstext = 1002,
             PrintEKBelegKopf = 1003,
             PrintEKArtikelpos = 1004,
-            ProduktionsauftragPositionCopyValuesAfter = 266,
+            ProduktionsauftragPositionCopyValuesAfter = 412,
             ProduktionsauftragPositionDeleteAfter = 267,
             ProduktionsauftragPositionLoadAfter = 268,
             ProduktionsauftragPositionSaveAfter = 269,
@@ -406,7 +407,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             belnetorSeriennummernSeriennummerBeforeSave = 409,
             belnetorUiAbsatzLookupAbsatzplan = 391,
             belnetorUiAdressenAdresseSaved = 392,
-            belnetorUiAdressenBankverbindungSaved = 393,
+            belnetorUiAdressenBankverbindungSaved = 7,
             belnetorUiAdressenKundeSaved = 394,
             belnetorUiAdressenLieferantSaved = 395,
             belnetorUiAdressenLookupAdresse = 396,
@@ -423,6 +424,11 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             FertigungsbelegProxyServiceCall = 384,
             FertigungsbelegProxyFaBelegToContainer = 388,
             FertigungsbelegProxyContainerToFaBeleg = 390,
+            // the inventory events of 074 and 020, under the host's numbers
+            BeforeInventurUebernahme = 140,
+            AfterInventurUebernahme = 141,
+            AfterInventurDelete = 266,
+            WawiInventurHistorieAfterInsert = 500,
         }
     }
 }
