@@ -56,30 +56,34 @@ namespace Mde.Tests
             }
         }
 
-        // MDE-13: the take-over of count list 3 is vetoed (GARRITIX 140, BeforeInventurUebernahme) while an MDE count
-        // document addressed to it is unprocessed; once it is processed the take-over goes ahead.
+        // MDE-13: the take-over of count list 3 is vetoed (garritix BeforeInventurUebernahme, 140) while an MDE count
+        // document addressed to it is unprocessed; once it is processed the take-over goes ahead, and writing the list
+        // to the history (WawiInventurHistorieAfterInsert, 500) drops the MDE count data of a list not counted permanently.
         [Fact]
-        public void GarritixBeforeInventurUebernahme_VetoWhileMdeCountOpen()
+        public void GarritixInventur_VetoWhileMdeCountOpen_HistoryDropsMdeData()
         {
-            using (var man = MdeDatabase.Open())
+            var db = MdeDatabase.NewFile();
+            using (var man = MdeDatabase.Open(db))
             {
                 MdeDatabase.Scalar(man, "INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstInventur, Aktiv, Anzeigeindex, Command) VALUES ('INV', 'Inventur', -1, -1, 3, '')");
                 MdeDatabase.Scalar(man, "INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr) " +
                                         "VALUES ('MDE01', 1, 8, 2612180002, 'INV', '3', '2026-12-18', 'mde1', 0, 0, 0, 0, 0, 2026)");
-                var handler = new belnetor.Sage100.Wawi.Mde.GARRITIX.GarritixHandler();
-                var inventur = new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, new DateTime(2026, 12, 31), 2026);
-                var ctx = new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, (GarritixDefinitionManager.GarritixListId)140, 3, inventur);
-                Assert.False(handler.Entry(ctx));
-                Assert.True(ctx.Cancel);
-                Assert.Contains("unverarbeitete MDE-Belege", inventur.Errors.GetDescriptionSummary());
-
-                MdeDatabase.Scalar(man, "UPDATE abaMdeBelege SET IstVerarbeitet = -1 WHERE MdeBelID = 2612180002");
-                var ctx2 = new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, (GarritixDefinitionManager.GarritixListId)140, 3, inventur);
-                Assert.True(handler.Entry(ctx2));
+                MdeDatabase.Scalar(man, "INSERT INTO KHKIVBelegeHistorie (Mandant, Jahr, ZaehllisteID, Zaehlliste, Zaehldatum, IstVerbucht, USER_MDEInventurmethode, USER_OhneNVEBehandlung) VALUES (1, 2026, 3, 'Inventur Halle 1', '2026-12-31', -1, 0, 0)");
+                MdeDatabase.Scalar(man, "INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehlliste) VALUES (1, 3, 2026, 12, 'Inventur Halle 1')");
             }
+            var veto = MdeDatabase.Run(db, "garritix", "BeforeInventurUebernahme", "ZaehlisteId=3");
+            Assert.Contains("GARRITIX BeforeInventurUebernahme: false (cancel)", veto);
+            Assert.Contains("unverarbeitete MDE-Belege", veto);
+
+            using (var man = MdeDatabase.Open(db))
+                MdeDatabase.Scalar(man, "UPDATE abaMdeBelege SET IstVerarbeitet = -1 WHERE MdeBelID = 2612180002");
+            Assert.Contains("GARRITIX BeforeInventurUebernahme: true", MdeDatabase.Run(db, "garritix", "BeforeInventurUebernahme", "ZaehlisteId=3"));
+            Assert.Contains("GARRITIX WawiInventurHistorieAfterInsert: true", MdeDatabase.Run(db, "garritix", "WawiInventurHistorieAfterInsert", "ZaehlisteId=3"));
+            using (var man = MdeDatabase.Open(db))
+                Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeIVLagerplaetze WHERE ZaehllisteID = 3")));
         }
     
-        // MDE-11: securing the capture users (what GARRITIX AfterOpenMandant calls): a plain password is stored encrypted
+        // MDE-11: securing the capture users (garritix AfterOpenMandant, 393): a plain password is stored encrypted
         // once per company (flag in USysSetup); the second run leaves the users alone.
         [Fact]
         public void EncryptMdeUser_OncePerCompany()
@@ -87,39 +91,41 @@ namespace Mde.Tests
             // the deployment's own TripleDES key and IV (environment); any key will do for the test
             Environment.SetEnvironmentVariable("BELNETOR_TRIPLEDES_KEY", Convert.ToBase64String(new byte[24] { 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16, 17, 18, 19, 20, 21, 22, 23, 24 }));
             Environment.SetEnvironmentVariable("BELNETOR_TRIPLEDES_IV", Convert.ToBase64String(new byte[8] { 8, 7, 6, 5, 4, 3, 2, 1 }));
-            using (var man = MdeDatabase.Open())
-            {
+            var db = MdeDatabase.NewFile();
+            using (var man = MdeDatabase.Open(db))
                 MdeDatabase.Scalar(man, "UPDATE abaMdeUser SET Password = 'klartext' WHERE UserName = 'mde1'");
-                belnetor.Sage100.Wawi.Mde.Helpers.SecurityHelper.EncryptMdeUser(man);
-                var passwort = (string)MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'");
+            Assert.Contains("GARRITIX AfterOpenMandant: true", MdeDatabase.Run(db, "garritix", "AfterOpenMandant"));
+            string passwort;
+            using (var man = MdeDatabase.Open(db))
+            {
+                passwort = (string)MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'");
                 Assert.NotEqual("klartext", passwort);
                 Assert.Equal("klartext", belnetor.Shared.Encryption.TrippleDESCSP.DecryptText(passwort));
                 Assert.Equal("1", MdeDatabase.Scalar(man, "SELECT Value FROM USysSetup WHERE Token = 'MDE' AND Property = 'PasswortEncryptionDone'"));
-
                 MdeDatabase.Scalar(man, "UPDATE abaMdeUser SET Password = 'neu' WHERE UserName = 'mde1'");
-                belnetor.Sage100.Wawi.Mde.Helpers.SecurityHelper.EncryptMdeUser(man);
-                Assert.Equal(passwort, MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'"));
             }
+            MdeDatabase.Run(db, "garritix", "AfterOpenMandant");
+            using (var man = MdeDatabase.Open(db))
+                Assert.Equal(passwort, MdeDatabase.Scalar(man, "SELECT Passwort FROM abaMdeUser WHERE UserName = 'mde1'"));
         }
     
-        // MDE-12: before a sales document is saved (GARRITIX 15/63) the carrier of its shipping method is stamped into
-        // USER_Spedition; a carrier already set stays.
+        // MDE-12: before a sales document is saved (garritix VKBelegSave, 63; a purchase document's is EKBelegSave, 15)
+        // the carrier of its shipping method is stamped into USER_Spedition and saved; a carrier already set stays.
         [Fact]
         public void GarritixBelegBeforeSave_StampsCarrier()
         {
-            using (var man = MdeDatabase.Open())
+            var db = MdeDatabase.NewFile();
+            using (var man = MdeDatabase.Open(db))
             {
                 MdeDatabase.Scalar(man, "INSERT INTO abaVersandarten (Mandant, Versandart, Versender) VALUES (1, 'PAKET', 'DHL')");
                 MdeDatabase.Scalar(man, "INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Versand) VALUES (1, 9101, 'VLS', 'PAKET'), (1, 9102, 'VLS', 'PAKET')");
                 MdeDatabase.Scalar(man, "UPDATE ELBELORVKBelege SET USER_Spedition = 'UPS' WHERE BelID = 9102");
-                var handler = new belnetor.Sage100.Wawi.Mde.GARRITIX.GarritixHandler();
-                foreach (var (belId, spedition) in new[] { (9101, "DHL"), (9102, "UPS") })
-                {
-                    var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
-                    Assert.True(beleg.Load(belId));
-                    Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegBeforeSave(man, (GarritixDefinitionManager.GarritixListId)15, beleg)));
-                    Assert.Equal(spedition, beleg.UserProperties["USER_Spedition"].Value);
-                }
+            }
+            foreach (var (belId, spedition) in new[] { (9101, "DHL"), (9102, "UPS") })
+            {
+                Assert.Contains("GARRITIX VKBelegSave: true", MdeDatabase.Run(db, "garritix", "VKBelegSave", "BelID=" + belId));
+                using (var man = MdeDatabase.Open(db))
+                    Assert.Equal(spedition, MdeDatabase.Scalar(man, "SELECT USER_Spedition FROM ELBELORVKBelege WHERE BelID = " + belId));
             }
         }
     

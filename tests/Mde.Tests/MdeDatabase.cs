@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using RenlarexHost;
 using Renlarex.OfficeLine.Engine;
 using Xunit;
@@ -24,6 +25,26 @@ namespace Mde.Tests
             var file = Path.Combine(Path.GetTempPath(), "mde-" + Guid.NewGuid().ToString("N") + ".db");
             File.Copy(Template.Value, file);
             return file;
+        }
+
+        /// <summary>The host runner on the file with 074's plug-in (--db file --plugin 074 args); its output with "rc=n".</summary>
+        public static string Run(string file, params string[] args)
+        {
+            var old = Console.Out;
+            var sw = new StringWriter();
+            Console.SetOut(sw);
+            try
+            {
+                var plugin = typeof(belnetor.Sage100.Wawi.Mde.GARRITIX.GarritixHandler).Assembly.Location;
+                sw.WriteLine("rc=" + Program.Main(new[] { "--db", file, "--plugin", plugin }.Concat(args).ToArray()));
+            }
+            finally
+            {
+                Console.SetOut(old);
+                // the runner registers the plug-in's handler on every start
+                Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear();
+            }
+            return sw.ToString();
         }
 
         public static Mandant Open(string file = null) => HostSession.Open(file ?? NewFile(), 1, null, HostSession.DefaultUser);
