@@ -37,6 +37,19 @@ namespace RenlarexHost
                 return id == L.TransaktionReverse ? (GarritixContextEngine)new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTanTan2(man, id, tan, args.TryGetValue("Tan2", out var tan2) ? int.Parse(tan2, CultureInfo.InvariantCulture) : 0)
                                                   : new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man), tan);
             }
+            // the inventory events (074, 020): ZaehlisteId=<count list>, the take-over on today's count date
+            if (args.TryGetValue("ZaehlisteId", out var zl))
+            {
+                var zaehliste = int.Parse(zl, CultureInfo.InvariantCulture);
+                switch (id)
+                {
+                    case L.BeforeInventurUebernahme:
+                        return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, id, zaehliste, new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, DateTime.Today, (short)DateTime.Today.Year));
+                    case L.AfterInventurUebernahme: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurUebernahme(man, id, zaehliste);
+                    case L.AfterInventurDelete: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurDelete(man, id, zaehliste);
+                    case L.WawiInventurHistorieAfterInsert: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextWawiInventurHistorieAfterInsert(man, id, zl);
+                }
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -306,6 +319,7 @@ namespace RenlarexHost
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)
         {
             if (ctx is GarritixContextBelegProxyServiceCall created && created.Beleg != null) beleg = created.Beleg; // a new document of the call (139)
+            if (ctx is Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme iu && iu.Inventur.Errors.NumberOfErrors > 0) Console.WriteLine("Inventur errors:\n" + iu.Inventur.Errors.GetDescriptionSummary());
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
