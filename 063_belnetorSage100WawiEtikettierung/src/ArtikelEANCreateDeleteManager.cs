@@ -5,6 +5,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Core.Tools;
 using Renlarex.Licensing.OfficeLine;
+using LicenseService = Renlarex.Licensing.OfficeLine.LicenseService;
 using belnetor.Sage100.Integration.BuildEngine;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration;

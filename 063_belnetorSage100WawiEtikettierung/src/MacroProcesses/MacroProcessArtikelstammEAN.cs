@@ -141,8 +141,7 @@ UNION
 SELECT ELBELORArtikelVarianten.Artikelnummer FROM ELBELORArtikelVarianten WITH (ReadUnCommitted) WHERE Mandant = @Mandant AND EANNummer = @EANNummer
 ";
 
-        var artikel = dp.QueryString(Mandant.MainDevice, cmdEANPruefung, new { Mandant = base.Mandant.Id, EANNummer = eanNummer },
-          isProcessWithoutFrameworkContext: true);
+        var artikel = dp.QueryString(Mandant.MainDevice, cmdEANPruefung, new { Mandant = base.Mandant.Id, EANNummer = eanNummer });
 
         // A hit only sets cancel; when no hit is found, cancel is left as the caller passed it.
         if (artikel.Count() > 0)

@@ -33,6 +33,8 @@ namespace Renlarex.Core.Data
         public string VersionStamp { get; set; }
         public DateTime? LastUpdated { get; set; }
         public DataContainerState State { get; set; }
+        /// <summary>Whether the container records changes of its fields (copied with the container by 063).</summary>
+        public bool ChangeTrackingMode { get; set; }
 
         public bool ContainsField(string name) => _fields.ContainsKey(name);
         /// <summary>The names of the container's fields.</summary>

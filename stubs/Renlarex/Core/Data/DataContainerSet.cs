@@ -24,5 +24,14 @@ namespace Renlarex.Core.Data
             r.AddRange(set);
             return r;
         }
+
+        /// <summary>The same containers as a typed set; a container not of type T fails the cast (063).</summary>
+        public static explicit operator DataContainerSet<T>(DataContainerSet set)
+        {
+            if (set == null) return null;
+            var r = new DataContainerSet<T>();
+            r.AddRange(System.Linq.Enumerable.Cast<T>(set));
+            return r;
+        }
     }
 }

@@ -10,6 +10,8 @@ namespace Renlarex.Licensing.OfficeLine
         /// <summary>Framework contracts (OfficeLine Prof/Prem).</summary>
         Rahmenvertraege = 16384,
         OlRahmenvertrag = Rahmenvertraege,
-        SB_RV = Rahmenvertraege
+        SB_RV = Rahmenvertraege,
+        /// <summary>Article variants (names of 063).</summary>
+        AuspraegungFunktionalitaet = 65536
     }
 }

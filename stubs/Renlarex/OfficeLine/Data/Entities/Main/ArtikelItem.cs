@@ -30,6 +30,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
         // 063 (labels): the article's variant definition
         public string Variante { get; set; }
+        public bool Aktiv { get; set; }
         public string VarianteValue => Variante ?? string.Empty;
         public string Langtext { get; set; }
         public string Dimensionstext { get; set; }

@@ -13,7 +13,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             IVBelege = new EntityTable<IVBelegeItem>(device, "KHKIVBelege", "Jahr", "Mandant", "ZaehllisteID");
             IVBelegePositionen = new IVBelegePositionenRepository(device);
             Lagerplaetze = new EntityTable<LagerplaetzeItem>(device, "ELBELORLagerplaetze", "PlatzID", "Mandant");
-            Artikel = new EntityTable<ArtikelItem>(device, "ELBELORArtikel", "Artikelnummer", "Mandant");
+            Artikel = new PpsRessourcenTable<ArtikelItem, ArtikelSet>(device, "ELBELORArtikel", "Artikelnummer", "Mandant");
             ArtikelVarianten = new EntityTable<ArtikelVariantenItem>(device, "ELBELORArtikelVarianten", "Artikelnummer", "Mandant", "AuspraegungID");
             Lagerorte = new EntityTable<LagerorteItem>(device, "ELBELORLagerorte", "Mandant", "Lagerkennung");
             VKBelege = new PpsRessourcenTable<VKBelegeItem, VKBelegeSet>(device, "KHKVKBelege", "BelID", "Mandant");
@@ -76,7 +76,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public IVBelegePositionenRepository IVBelegePositionen { get; }
         public EntityTable<LagerplaetzeItem> Lagerplaetze { get; }
         public EntityTable<BankverbindungenDItem> BankverbindungenD { get; }
-        public EntityTable<ArtikelItem> Artikel { get; }
+        public PpsRessourcenTable<ArtikelItem, ArtikelSet> Artikel { get; }
         public EntityTable<ArtikelVariantenItem> ArtikelVarianten { get; }
         public EntityTable<LagerorteItem> Lagerorte { get; }
         public PpsRessourcenTable<VKBelegeItem, VKBelegeSet> VKBelege { get; }

@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host: the tables of MainEntities whose GetList answers the host's typed sets (resource lists
-// PpsRessourcenkopf, PpsRessourcenPositionen; batches Chargen; documents VKBelege, EKBelege).
+// PpsRessourcenkopf, PpsRessourcenPositionen; batches Chargen; documents VKBelege, EKBelege; articles ArtikelSet, 063).
 using System.Collections.Generic;
 
 namespace Renlarex.OfficeLine.Data.Entities.Main

@@ -1,7 +1,7 @@
-// Stand-in for the Renlarex host: VKBelegartenItem (Renlarex.OfficeLine.Data.Entities.Main), a row of KHKVKBelegarten.
+// Stand-in for the Renlarex host: VKBelegartenItem (Renlarex.OfficeLine.Data.Entities.Main), a row of KHKVKBelegarten. Its user-defined fields (USER_…, 063) come with the row.
 namespace Renlarex.OfficeLine.Data.Entities.Main
 {
-    public class VKBelegartenItem
+    public class VKBelegartenItem : EntityItem
     {
         public string Kennzeichen { get; set; }
         /// <summary>Stock effect of the document type: negative withdraws, 0 none, positive adds.</summary>
