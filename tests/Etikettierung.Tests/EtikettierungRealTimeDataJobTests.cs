@@ -1,0 +1,64 @@
+using System.Linq;
+using belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacroProcesses;
+using belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacrosProcessess;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
+using Renlarex.Shared.RealTimeData.Common;
+using Xunit;
+
+namespace Etikettierung.Tests
+{
+    /// <summary>One test per job of the labels' RealTimeData (063) through the macro calls the host makes.</summary>
+    public class EtikettierungRealTimeDataJobTests
+    {
+        private static NamedParameters Run(MacroProcessBase macro, Mandant man, out bool cancel, out string message, params string[] nameValues)
+        {
+            var parameters = new NamedParameters();
+            parameters.AddRange(nameValues.Select(nv => new NamedParameter(nv.Split('=')[0], nv.Substring(nv.IndexOf('=') + 1))));
+            return macro.Run(man, parameters, out cancel, out message);
+        }
+
+        private static string Value(NamedParameters p, string name) => p.First(x => x.Name == name).Value;
+
+        // ETI-18
+        [Fact]
+        public void UserReportAndPrinterAreReadForTheModeOrTheMacroCancels()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var p = Run(new GetUserReportPrinter(), man, out var cancel, out _, "_Username=sa", "_EtikettMode=3", "_Bericht=", "_Drucker=");
+            Assert.False(cancel);
+            Assert.Equal("Artikeletikett", Value(p, "_Bericht"));
+            Assert.Equal("Zebra-01", Value(p, "_Drucker"));
+
+            p = Run(new GetUserReportPrinter(), man, out cancel, out var message, "_Username=sa", "_EtikettMode=4", "_Bericht=", "_Drucker=");
+            Assert.True(cancel);
+            Assert.Contains("Keinen Bericht und Drucker", message);
+            Assert.Equal("", Value(p, "_Bericht"));
+        }
+
+        // ETI-19
+        [Fact]
+        public void LabelsOfTheConnectionAndPrintJobAreMarkedPrinted()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            Run(new EtikettenDruckUpdateIstGedruckt(), man, out _, out _, "_ConnId=8", "_DruckjobId=1");
+            Assert.Equal(1, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaDruckEtiketten WHERE IstGedruckt = -1"));
+            Run(new EtikettenDruckUpdateIstGedruckt(), man, out var cancel, out _, "_ConnId=7", "_DruckjobId=1");
+            Assert.False(cancel);
+            Assert.Equal(3, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaDruckEtiketten WHERE IstGedruckt = -1"));
+        }
+
+        // ETI-21
+        [Fact]
+        public void PreferencesWrittenForAFormAreReadBackAsTheirOwnVariables()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            Run(new GetSetPreferences(), man, out var cancel, out _, "_Method=Schreiben", "_FormName=Etikettendruck", "_PreferenceDrucker=Zebra-02");
+            Assert.False(cancel);
+            var p = Run(new GetSetPreferences(), man, out cancel, out _, "_Method=Lesen", "_FormName=Etikettendruck", "_PreferenceDrucker=");
+            Assert.Equal("Zebra-02", Value(p, "_PreferenceDrucker"));
+            Assert.Equal("Zebra-02", Value(p, "_Drucker"));
+            Assert.Equal("", Value(Run(new GetSetPreferences(), man, out _, out _, "_Method=Lesen", "_FormName=Andere", "_PreferenceDrucker="), "_Drucker"));
+        }
+    }
+}
