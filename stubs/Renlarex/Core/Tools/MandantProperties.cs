@@ -103,7 +103,5 @@ namespace Renlarex.Core.Tools
             var v = _manager.GetValue(id);
             return v == null ? defaultValue : ConversionHelper.ToInt16(v);
         }
-            // 0: the new document entry, else the old one (101)
-        public short BelegerfassungAltNeu { get => Get(59100, 0); set => _set[59100] = value; }
-}
+    }
 }

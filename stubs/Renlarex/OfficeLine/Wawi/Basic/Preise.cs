@@ -15,6 +15,15 @@ namespace Renlarex.OfficeLine.Wawi.Basic
         public static short PreispflegeKalkulatorischerEKPreis(Mandant mandant, string artikelnummer)
             => mandant.PropertyManager.GetShortValue(PropertyPreispflegeKalkulatorischerEK);
 
+        /// <summary>The same with a position's price unit (048 passes <c>BelegPosition.Preiseinheit</c>).</summary>
+        public static bool GetEKEinzelpreis(Mandant man, string artikelnummer, int auspraegungId, string lieferant, decimal menge, ref decimal preis, ref decimal rabatt, ref short preiseinheit)
+        {
+            int pe = preiseinheit;
+            var found = GetEKEinzelpreis(man, artikelnummer, auspraegungId, lieferant, menge, ref preis, ref rabatt, ref pe);
+            preiseinheit = (short)pe;
+            return found;
+        }
+
         public static bool GetEKEinzelpreis(Mandant man, string artikelnummer, int auspraegungId, string lieferant, decimal menge, ref decimal preis, ref decimal rabatt, ref int preiseinheit)
         {
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
