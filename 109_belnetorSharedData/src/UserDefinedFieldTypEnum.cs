@@ -48,6 +48,11 @@ namespace belnetor.Shared.Data
         Number = Numeric,
         Memotext = Memo,
         FreitextMemo = Memo,
-        Zeit = Date
+        Zeit = Date,
+        // names of the RENROZO batch containers (087); Time stands beside Date and Number in one switch, so it stays distinct
+        Ja_Nein = Boolean,
+        Ganzzahl_klein = Integer,
+        Ganzzahl_lang = LongInteger,
+        Time = 9
     }
 }

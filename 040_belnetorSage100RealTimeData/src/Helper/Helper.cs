@@ -698,7 +698,7 @@ namespace belnetor.Sage100.RealTimeData.Helper
 		/// </summary>
 		/// <param name="keys"></param>
 		/// <returns></returns>
-		public static string EncodeKeys( string[] keys )
+		public static string EncodeKeys( params string[] keys )
 		{
 			// Each key is Base64-encoded and the results are joined with ';'. For ASCII input,
 			// {"A","B"} gives "QQ==;Qg==". An empty array gives an empty string.

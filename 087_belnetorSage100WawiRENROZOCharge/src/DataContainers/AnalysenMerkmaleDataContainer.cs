@@ -8,6 +8,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 using System;
 using System.Linq;
+using UserDefinedField = belnetor.Shared.Data.UserDefinedField;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers
 {

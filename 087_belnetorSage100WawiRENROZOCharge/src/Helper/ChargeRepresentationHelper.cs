@@ -27,12 +27,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
     public static class ChargeRepresentationHelper
     {
         /// <summary>
-        /// Entry point. Only clearOldMessages must be given. A null setDirtyTag or resetDirtyTag
+        /// Entry point. A missing clearOldMessages counts as false. A null setDirtyTag or resetDirtyTag
         /// can be filled in from the batch's Bag. A value passed by the caller, including false, is
         /// never overridden by the Bag. If chargeMainItem is null, the main container still gets
         /// its field lists, but no child list is processed.
         /// </summary>
-        public static void SetRepresentationInformation(ChargeMainContainer chargeMainItem, ChargeMainDataContainer dataContainer, bool? clearOldMessages,
+        public static void SetRepresentationInformation(ChargeMainContainer chargeMainItem, ChargeMainDataContainer dataContainer, bool? clearOldMessages = null,
             bool? setDirtyTag = null, bool? resetDirtyTag = null)
         {
             // Collects the refresh tags for this call. It stays empty when no flag is set, and

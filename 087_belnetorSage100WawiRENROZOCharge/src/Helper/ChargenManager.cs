@@ -13,6 +13,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
     using belnetor.Sage100.Wawi.RENROZO.Freigaben;
     using belnetor.Sage100.Wawi.RENROZO.RealTimeData.Helper;
     using belnetor.Shared.Data;
+    using ChargeHelper = belnetor.Sage100.Wawi.RENROZO.Chargen.Helper.ChargeHelper;
+    using HelperFunctions = belnetor.Sage100.RealTimeData.Helper.HelperFunctions;
 
     using Renlarex.OfficeLine.Engine;
     using Renlarex.OfficeLine.Shared;
@@ -73,6 +75,28 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
         /// Returns null on failure, with the exception recorded in Errors. Pass clearErrors false
         /// to keep messages from earlier steps.
         /// </summary>
+        /// <summary>
+        /// The goods usage of a batch in and out (WareneinsatzHelper of 086). Job ids of 0 or less are drawn anew and
+        /// passed back, so a caller reuses them; null on failure, with the exception in Errors.
+        /// </summary>
+        public Chargen.Entities.WareneinsatzContainer GetWareneinsatz(String artikelnummer, int auspraegungId, String charge, ref int jobIdIn, ref int jobIdOut, bool clearErrors)
+        {
+            try
+            {
+                if (clearErrors)
+                    Errors.Clear();
+                if (jobIdIn <= 0 || jobIdOut <= 0)
+                    belnetor.Sage100.Wawi.RENROZO.Chargen.Wareneinsatz.WareneinsatzData.GetWareneinsatzJobIdInOut(out jobIdIn, out jobIdOut);
+                return Chargen.Wareneinsatz.WareneinsatzHelper.GetWareneinsatzContainer(this._mandant, artikelnummer, auspraegungId, charge, jobIdIn, jobIdOut);
+            }
+            catch (Exception ex)
+            {
+                TraceLog.LogException(ex);
+                Errors.AppendException(ex);
+                return null;
+            }
+        }
+
         public ChargeMainContainer GetCharge(String artikelnummer, int auspraegungId, String charge, bool clearErrors)
         {
             try
@@ -348,7 +372,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
                         // added errors. uuid then holds the last item that failed.
                         if (this.Errors.NumberOfErrors > nErr)
                         {
-                            uuid = itm.Bag.GetUuid();
+                            uuid = DataServiceHelper.GetUuid(itm.Bag);
                             nErr = this.Errors.NumberOfErrors;
                         }
                     }
@@ -454,7 +478,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
             {
                 Errors.Clear();
 
-                return ChargeHelper.Save(this._mandant, chargeMain, useOwnTrans, Errors, ref focusUuid);
+                return ChargeHelper.Save(this._mandant, chargeMain, useOwnTrans, Errors, out focusUuid);
             }
             catch (Exception ex)
             {

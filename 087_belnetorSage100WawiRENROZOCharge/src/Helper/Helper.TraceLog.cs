@@ -71,6 +71,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
             }
         }
 
+        public static void LogVerbose(string message) => Logger.Verbose(message);
+        public static void LogError(string message) => Logger.Error(message);
+
         public static void LogException(Exception ex)
         {           
             // Logs message and stack trace as one error entry; inner exceptions are not included.

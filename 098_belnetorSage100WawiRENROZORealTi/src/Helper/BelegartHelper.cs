@@ -31,6 +31,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Helper
         public static bool VersandeinheitenEtikettierung(Mandant man, string kennzeichen, Erfassungsart erfassungsart)
             => ConversionHelper.ToBoolean(GetValue(man, kennzeichen, erfassungsart, "USER_MitVersandeinheitenEtikettierung"));
 
+        // 087's QS test report macro: whether the document type asks for a QS test report (USER_MitQSPruefProtokoll)
+        public static bool QSPruefProtokoll(Mandant man, string kennzeichen, Erfassungsart erfassungsart)
+            => ConversionHelper.ToBoolean(GetValue(man, kennzeichen, erfassungsart, "USER_MitQSPruefProtokoll"));
+
         private static object GetValue(Mandant man, string kennzeichen, Erfassungsart erfassungsart, string feld)
         {
             var fields = erfassungsart == Erfassungsart.Einkauf

@@ -187,6 +187,8 @@ namespace Renlarex.OfficeLine.Engine
 
         /// <summary>Runs the GARRITIX list <paramref name="listId"/> with the context: false as soon as a handler refuses.</summary>
         public bool ExecuteGARRITIX2(GarritixDefinitionManager.GarritixListId listId, IGarritixContext context) => GarritixDefinitionManager.Fire(context);
+        /// <summary>An add-on's own list by name (087's batch container proxy), as ExecuteGARRITIX(string, …).</summary>
+        public bool ExecuteGARRITIX2(string listName, GarritixContextEngine context) => ExecuteGARRITIX(listName, context);
         private MandantSecurity _security;
         public MandantSecurity Security => _security ?? (_security = new MandantSecurity(MainDevice));
     }

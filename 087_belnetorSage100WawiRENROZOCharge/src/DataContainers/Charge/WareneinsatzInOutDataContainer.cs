@@ -162,7 +162,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                 bo.Mandant = man.Id;
                 // A null version stamp leaves the existing Timestamp untouched; any non-null stamp
                 // replaces it, including the eight-zero-byte stamp written for new records.
-                if (dto.VersionStamp != null) bo.Timestamp = dto.VersionStamp.Base64Decode().StringToByteArray();
+                if (dto.VersionStamp != null) bo.Timestamp = ConverterTools.StringToByteArray(dto.VersionStamp.Base64Decode());
 
                 // Each field is copied only when the container holds it, so a partial container
                 // updates just the fields it names and leaves the rest of the item as it was.

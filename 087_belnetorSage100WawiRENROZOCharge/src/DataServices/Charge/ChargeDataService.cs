@@ -14,6 +14,7 @@ using System.Collections.Generic;
 using System.Linq;
 using Renlarex.Core.Tools;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Charge;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper.TraceLog;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataServices.Charge;
 

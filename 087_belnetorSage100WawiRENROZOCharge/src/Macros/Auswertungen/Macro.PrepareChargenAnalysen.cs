@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Properties;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper;

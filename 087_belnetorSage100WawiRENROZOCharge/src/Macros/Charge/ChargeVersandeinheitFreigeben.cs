@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.Freigaben;
 using Renlarex.Core.Tools;

@@ -10,6 +10,7 @@ using belnetor.Sage100.Wawi.RENROZO.Chargen.Properties;
 using Renlarex.OfficeLine.Shared;
 using belnetor.Sage100.Wawi.RENROZO.Freigaben;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Helper;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge;
 

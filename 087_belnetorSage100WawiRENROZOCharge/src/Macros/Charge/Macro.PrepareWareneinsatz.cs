@@ -1,3 +1,4 @@
+using Renlarex.Core.Data;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData;

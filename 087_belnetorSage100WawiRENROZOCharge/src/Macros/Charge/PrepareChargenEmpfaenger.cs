@@ -8,7 +8,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge
     using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
     using Renlarex.Shared.RealTimeData.Common;
     using Renlarex.Shared.RealTimeData.Common.Enumerations;
-    using Sage100.Wawi.RVB.Helper.Extensions;
+    using belnetor.RENROZO.Chargen.Wareneinsatz;
+    using Renlarex.Core.Data;
     using Sage100.Integration.Data;
     using Renlarex.OfficeLine.Data.Entities.Main.Enums;
     using belnetor.RENROZO.Chargen;

@@ -6,8 +6,6 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge
    using Renlarex.Shared.RealTimeData.Common;
    using Renlarex.OfficeLine.Shared;
    using Renlarex.Core.Tools;
-   using Sage100.Wawi.RVB.Helper;
-   using Sage100.Wawi.RVB.Helper.Extensions;
    using belnetor.RENROZO.Chargen;
    using Renlarex.Shared.RealTimeData.Common.Enumerations;
    using belnetor.Sage100.Wawi.RENROZO.Chargen.Properties;

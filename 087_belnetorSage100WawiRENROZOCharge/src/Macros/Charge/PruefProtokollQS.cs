@@ -2,10 +2,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge
 {
     using System;
     using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
-    using Sage100.Wawi.RVB.Helper;
+    using Sage100.Wawi.RENROZO.Helper;
     using Renlarex.Shared.RealTimeData.Common;
     using Renlarex.Core.Tools;
-    using Sage100.Wawi.RVB.Helper.Extensions;
     using Renlarex.OfficeLine.Wawi.Tools;
 
     /// <summary>

@@ -9,5 +9,7 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string PartContext { get; set; }
         /// <summary>The working date of the call (074: a transformation's document date).</summary>
         public System.DateTime ApplicationDate { get; set; }
+        /// <summary>The name of the signed-in user (087's batch manager).</summary>
+        public string CurrentUser => Mandant?.Benutzer?.Name;
     }
 }
