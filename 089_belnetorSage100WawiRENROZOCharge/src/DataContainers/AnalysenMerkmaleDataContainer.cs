@@ -7,7 +7,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
     /// Extends the base characteristic container with a "Pflichtfeld" field, the inverse of the
     /// item's Nullable flag.
     /// </summary>
-    public class AnalysenMerkmaleDataContainer : Wawi.RVB.Chargen.RealTimeData.DataContainers.AnalysenMerkmaleDataContainer
+    public class AnalysenMerkmaleDataContainer : Wawi.RENROZO.Chargen.RealTimeData.DataContainers.AnalysenMerkmaleDataContainer
     {
         public AnalysenMerkmaleDataContainer()
             : base()
@@ -17,15 +17,15 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
             : base(dc)
         { }
 
-        public static new AnalysenMerkmaleDataContainer ToDataContainer(Wawi.RVB.Chargen.Entities.AnalysenMerkmaleItem bo)
+        public static new AnalysenMerkmaleDataContainer ToDataContainer(Wawi.RENROZO.Chargen.Entities.AnalysenMerkmaleItem bo)
         {
-            var dc = Wawi.RVB.Chargen.RealTimeData.DataContainers.AnalysenMerkmaleDataContainer.ToDataContainer(bo);
+            var dc = Wawi.RENROZO.Chargen.RealTimeData.DataContainers.AnalysenMerkmaleDataContainer.ToDataContainer(bo);
             // A characteristic is required exactly when it does not allow null.
             dc.Fill("Pflichtfeld", !bo.Nullable);
             return new AnalysenMerkmaleDataContainer(dc);
         }
 
-        public new Wawi.RVB.Chargen.Entities.AnalysenMerkmaleItem FromDataContainer(Renlarex.OfficeLine.Engine.Mandant man)
+        public new Wawi.RENROZO.Chargen.Entities.AnalysenMerkmaleItem FromDataContainer(Renlarex.OfficeLine.Engine.Mandant man)
         {
             var bo = base.FromDataContainer(man);
             // Containers without "Pflichtfeld" keep the Nullable value the base conversion

@@ -1,3 +1,4 @@
+using belnetor.RENROZO.Chargen;
 using System;
 using System.Linq;
 using Renlarex.Core.Data;
@@ -9,7 +10,6 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.Core.Logging;
 
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Localization;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.RealTimeData.Helper;
 

@@ -125,7 +125,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
             {
                 // At most one characteristic is added, and it is wrapped with the client for the
                 // conversion.
-                set.Add(AnalysenMerkmaleDataContainer.ToDataContainer(new Wawi.RVB.Chargen.Entities.AnalysenMerkmaleItem(man, bo.AnalysenMerkmal)));
+                set.Add(AnalysenMerkmaleDataContainer.ToDataContainer(new Wawi.RENROZO.Chargen.Entities.AnalysenMerkmaleItem(man, bo.AnalysenMerkmal)));
             }
             SetChild(set, "Analysenmerkmal");
         }

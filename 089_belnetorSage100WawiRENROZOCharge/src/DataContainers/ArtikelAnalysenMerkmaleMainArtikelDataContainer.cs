@@ -1,3 +1,4 @@
+using belnetor.RENROZO.Chargen;
 using System;
 using System.Linq;
 

@@ -1,7 +1,7 @@
 using System;
 using belnetor.Sage100.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Chargen;
-using belnetor.Sage100.Wawi.RENROZO.Chargen.RTD.DataContainers;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
 using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;

@@ -1,6 +1,6 @@
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data;
-using belnetor.RENROZO.Chargen.ChargenAnalysenEnum;
+using static belnetor.RENROZO.Chargen.ChargenAnalysenEnum;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
 using Renlarex.OfficeLine.Shared.RealTimeData.DataReferenceProcess;
 using Renlarex.Shared.RealTimeData.Common;

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 
-using Sage.DataSync.OLE.Engine.Core.Data;
 using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Shared.RealTimeData;
 using Renlarex.Shared.RealTimeData.Common;

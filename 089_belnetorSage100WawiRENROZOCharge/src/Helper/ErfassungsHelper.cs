@@ -17,8 +17,6 @@ using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.Representation;
 using Renlarex.Core.Tools;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Charge;
-using belnetor.Shared.Data.Entities;
-using belnetor.Shared.Data.DataProviders;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 {

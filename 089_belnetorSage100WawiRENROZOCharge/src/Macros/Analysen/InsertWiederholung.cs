@@ -8,7 +8,7 @@ using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Helper;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Analysen

@@ -1,6 +1,6 @@
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data;
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Properties;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;

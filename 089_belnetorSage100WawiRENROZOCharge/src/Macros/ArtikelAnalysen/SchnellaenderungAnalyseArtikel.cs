@@ -1,5 +1,5 @@
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Helper;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;

@@ -1,6 +1,6 @@
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Helper;
-using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Properties;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared;
