@@ -99,6 +99,11 @@ namespace RenlarexHost
                 case L.BelegpositionAfterSetArtikelAnzahl:
                 case L.BelegpositionAfterSetMenge:
                 case L.BelegpositionAfterDelete:
+                // the extended price entry (058): a position recalculated, its article price refreshed
+                case L.BelegpositionRecalculate:
+                case L.BelegpositionRecalculateEK:
+                case L.BelegpositionRefreshArtikelpreis:
+                case L.BelegpositionRefreshArtikelpreisEK:
                     return new GarritixContextBelegPosition(man, id, pos);
                 // the document proxy loaded (042)
                 case L.BelegAfterLoad:

@@ -164,7 +164,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung.BusinessLogi
             // The decimal places and price unit go in by ref. EinzelPreisErweitert may change
             // them, and they are written back together with the price.
             short nks = position.EinzelpreisNks;
-            short preiseinheit = position.Preiseinheit;
+            short preiseinheit = (short)position.Preiseinheit;
             decimal einzelpreis = EinzelPreisErweitert(position.Parent.A0Konto,
                                                         position.Erfassungsart,
                                                         position.Artikelgruppe,
@@ -233,7 +233,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung.BusinessLogi
                     // The price unit, quantity type, price quotient, unit of measure and account
                     // come from the parent line. Only the article data and the basis quantity come
                     // from the component.
-                    short preiseinheit = item.Parent.Preiseinheit;
+                    short preiseinheit = (short)item.Parent.Preiseinheit;
                     // The unit conversion factors are passed as 0, so a special price in a
                     // quantity type other than the line's converts to 0 in
                     // CalculateEinzelpreisMengenart.

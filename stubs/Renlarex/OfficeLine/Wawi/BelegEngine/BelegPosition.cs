@@ -333,8 +333,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void ChangeMengeRAV(decimal menge) => Menge = menge;
         public bool HatSeriennummernPflicht { get; set; }
         public bool IstEinzelpreisManuell { get; set; }
-        public short Preiseinheit { get; set; }
-        public int Preisquotient { get; set; }
+        public int Preiseinheit { get; set; }
+        // the price is per Preisquotient units: 1 unless a price unit says otherwise (057 divides by it)
+        public int Preisquotient { get; set; } = 1;
         public short SeriennummernPflicht { get; set; }
         public decimal VKRoherloes { get; set; }
         // members used by the Wawi extension (169) when it copies order positions into a document
