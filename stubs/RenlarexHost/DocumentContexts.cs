@@ -29,6 +29,27 @@ namespace RenlarexHost
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
+            // the booking automat's transaction events (184): Tan=<n>, a reversal's new number Tan2=<n>; the deleted
+            // transaction comes without its booking (deleted from the journal)
+            if (args.TryGetValue("Tan", out var tanText) && (id == L.TransaktionDelete || id == L.TransaktionReverse))
+            {
+                var tan = int.Parse(tanText, CultureInfo.InvariantCulture);
+                return id == L.TransaktionReverse ? (GarritixContextEngine)new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTanTan2(man, id, tan, args.TryGetValue("Tan2", out var tan2) ? int.Parse(tan2, CultureInfo.InvariantCulture) : 0)
+                                                  : new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man), tan);
+            }
+            // the inventory events (074, 020): ZaehlisteId=<count list>, the take-over on today's count date
+            if (args.TryGetValue("ZaehlisteId", out var zl))
+            {
+                var zaehliste = int.Parse(zl, CultureInfo.InvariantCulture);
+                switch (id)
+                {
+                    case L.BeforeInventurUebernahme:
+                        return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme(man, id, zaehliste, new Renlarex.OfficeLine.Wawi.LagerEngine.Inventur(man, DateTime.Today, (short)DateTime.Today.Year));
+                    case L.AfterInventurUebernahme: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurUebernahme(man, id, zaehliste);
+                    case L.AfterInventurDelete: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurDelete(man, id, zaehliste);
+                    case L.WawiInventurHistorieAfterInsert: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextWawiInventurHistorieAfterInsert(man, id, zl);
+                }
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -180,14 +201,15 @@ namespace RenlarexHost
                 case L.EKBelegPositionProxyContainerPositionToBelegPosition:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 // the additional costs' transform events (184): a position loaded for the transform, the transformed
-                // document (BelID) after the transform with its source (QuellBelID; BelegAfterTransform itself builds 042's context)
+                // document (BelID) after the transform with its source (QuellBelID; the proxy context is 067's transform context too)
                 case L.BelegPositionLoadForTransform:
                 case L.BelegPositionVorsystemLoadForTransform:
                     return new GarritixContextBelegPosition(man, id, pos);
+                case L.BelegAfterTransform:
                 case L.BelegVorsystemAfterTransform:
                     var ursprung = new Beleg(man, beleg.Erfassungsart);
                     var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
-                    return new GarritixContextBelegProxyAfterTransform(beleg, qb, ursprung.Load(qb) ? ursprung : null);
+                    return new GarritixContextBelegProxyAfterTransform(id, beleg, qb, ursprung.Load(qb) ? ursprung : null);
                 case L.PelriroUebergabeVk:
                 case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
@@ -280,6 +302,12 @@ namespace RenlarexHost
                     // Aenderung=<what changed> (Positionsaenderung, default the unit)
                     return new GarritixContextBelegPositionProxyChangeArtikelposition(man, id, pos,
                         args.TryGetValue("Aenderung", out var ae) ? (Positionsaenderung)Enum.Parse(typeof(Positionsaenderung), ae) : Positionsaenderung.ArtikelpositionMengeneinheit);
+                case L.GARRITIX_Belegproxy_BeforeCreateBelegObjektWawi:
+                case L.GARRITIX_Belegproxy_AfterCreateBelegObjektWawi:
+                    // the create-document service calls (139): the client's values as Param.<name>=<value>
+                    var create = new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc4) ? sc4 : string.Empty);
+                    create.NamedParameters.AddRange(args.Where(a => a.Key.StartsWith("Param.", StringComparison.Ordinal)).Select(a => new Renlarex.Shared.RealTimeData.Common.NamedParameter(a.Key.Substring(6), a.Value)));
+                    return create;
                 case L.BelegProxyServiceCall:
                 case L.BelegProxyServiceCallCheckOnly:
                 case L.BelegServiceBeforeServiceCall:
@@ -295,6 +323,8 @@ namespace RenlarexHost
         /// <summary>After the handlers: a save event that passed saves the document; the document is printed.</summary>
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)
         {
+            if (ctx is GarritixContextBelegProxyServiceCall created && created.Beleg != null) beleg = created.Beleg; // a new document of the call (139)
+            if (ctx is Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme iu && iu.Inventur.Errors.NumberOfErrors > 0) Console.WriteLine("Inventur errors:\n" + iu.Inventur.Errors.GetDescriptionSummary());
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))

@@ -3306,3 +3306,19 @@ CREATE TABLE ELBELORWaehrungen (
     Nks smallint NULL
 )
 GO
+-- 050 (batch costs: the recalculated unit price of a material withdrawal written into its stock posting)
+ALTER TABLE ELBELORLagerplatzbuchungen ADD MEK decimal(19,6) NULL
+GO
+-- 074 015 (MDE inventory): who counted a count-list line, on which device and when; copied into the history lines
+ALTER TABLE KHKIVBelegePositionen ADD USER_MDEZeit datetime NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD USER_MDEBearbeiter varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionen ADD USER_MDEGeraetName varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEZeit datetime NULL
+GO
+ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NULL
+GO
+ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
+GO

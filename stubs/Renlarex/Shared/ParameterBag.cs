@@ -29,6 +29,9 @@ namespace Renlarex.OfficeLine.Shared
         public TypedValues<DateTime> DateValues { get; }
 
         public IEnumerable<string> Keys => _types.Keys.ToList();
+        /// <summary>The rows of a list the bag belongs to and the current row (102).</summary>
+        public System.Data.DataTable Table { get; } = new System.Data.DataTable();
+        public int Position { get; set; }
         public bool Empty() => _types.Count == 0;
         public bool ExistParameter(string key) => _types.ContainsKey(key);
         public TypeCode GetParameterType(string key) => _types[key];
@@ -48,7 +51,7 @@ namespace Renlarex.OfficeLine.Shared
 
         internal interface ITyped { void Remove(string key); }
 
-        public class TypedValues<T> : ITyped
+        public class TypedValues<T> : ParameterBagValueCollection<T>, ITyped
         {
             private readonly ParameterBag _bag;
             private readonly TypeCode _code;
@@ -60,7 +63,7 @@ namespace Renlarex.OfficeLine.Shared
                 _code = code;
             }
 
-            public T this[string key]
+            public override T this[string key]
             {
                 get => _values.TryGetValue(key, out var v) ? v : throw new KeyNotFoundException("Parameter '" + key + "' not found.");
                 set

@@ -117,6 +117,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public int RechnungAnsprechpartnerHandle { get; set; }
         public string VKRechnungsempfaenger { get; set; }
         public int VKA0AdressNummer { get; set; }
+        public int EKA0AdressNummer { get; set; }
         public int VKEinmalDebitorAdressNummer { get; set; }
         public bool VKIstA0Einmalkunde { get; set; }
         public bool VKIstInteressent { get; set; }
@@ -363,6 +364,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return true;
         }
 
+        /// <summary>The customer takes only complete deliveries (102).</summary>
+        public bool AllowOnlyCompleteDelivery { get; set; }
+        private static int _rangeUnique;
+        private int _handleRangeUnique;
+        /// <summary>A number of this document object (from <paramref name="range"/> on), unique in the session: a key for per-document values (102).</summary>
+        public int HandleRangeUnique(int range) => _handleRangeUnique != 0 ? _handleRangeUnique : (_handleRangeUnique = range + System.Threading.Interlocked.Increment(ref _rangeUnique));
+        /// <summary>Sets the document's delivery date (101).</summary>
+        public void SetLiefertermin(DateTime liefertermin) => Liefertermin = liefertermin;
+        public bool Validate(bool mitPositionen) => Validate();
+
         public bool Validate()
         {
             if (Belegart == null) Errors.AppendError(25020, "Keine Belegart.");
@@ -482,7 +493,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             foreach (var q in quelle.Positionen.Where(p => p.Positionstyp != Positionstyp.Textinformation))
             {
                 var p = q.CloneTo(this);
-                if (mitReferenz) p.HandleReferenz = q.Handle;
+                // the host keys a position taken over with its reference by "_" and the source's handle (108 finds it so)
+                if (mitReferenz) { p.HandleReferenz = q.Handle; p.CollectionKey = "_" + q.Handle; }
                 Positionen.Add(p);
             }
             Renumber();

@@ -24,6 +24,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eink = Einkauf,
         Ausg = Verkauf,
         Keine = 0,
+        // names of the quick article entry (139): no kind, sales pre-invoicing capture, purchase order capture
+        Undefined = Keine,
+        VerkaufsBelegVorfaktura = Verkauf,
+        EinkaufsBelegBestellung = Einkauf,
         // batch costs (050): goods receipts are purchase documents, delivery notes sales documents
         WE = Einkauf,
         Wareneingangsbeleg = Einkauf,
@@ -75,5 +79,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         LiteraDebitorenRechnung = Verkauf,
         // name of the labels' RealTimeData (063): a sales document
         VK_Beleg = Verkauf,
+        // names of the availability check (101): pre-orders become sales documents; orders loaded for capacity booking
+        Wawi = Verkauf,
+        KapaVormerkung = Verkauf,
+        // the order confirmation of the sales entry (128 checks holidays only for it)
+        Auftragsbestaetigung = 4020,
     }
 }

@@ -36,6 +36,11 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikelstueckliste = Stueckliste,
         Kompontenliste = Makrostückliste,
         Bestellstueckliste = OptionalZwangsweise,
+        // names of the availability check (101): a production bill of materials, a kitting list
+        PpsStueckliste = 7,
+        KITTING = 8,
+        // a sub-group of a document's parts list, holding its own lines (128)
+        Untergruppe = 9,
         // name of the price entry (057): a line whose article is a trade kit, its components priced one by one
         Stuecklistenartikel = Handelstückliste
     }
