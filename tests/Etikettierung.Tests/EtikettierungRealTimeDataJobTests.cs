@@ -60,5 +60,37 @@ namespace Etikettierung.Tests
             Assert.Equal("Zebra-02", Value(p, "_Drucker"));
             Assert.Equal("", Value(Run(new GetSetPreferences(), man, out _, out _, "_Method=Lesen", "_FormName=Andere", "_PreferenceDrucker="), "_Drucker"));
         }
+
+        // ETI-16
+        [Fact]
+        public void NutritionPrintFlagsComeFromTheStoredValueAndAnUnknownIdCancels()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-naehrwerte.sql");
+            var p = Run(new MacroProcessArtikelstammNaehrwerte(), man, out var cancel, out _, "_Methode=ArtikelstammNaehrwertGetDruckKennzeichen", "_ID=5",
+                "_IstFettSchrift=FALSE", "_IstKursivSchrift=TRUE", "_IstDruck=FALSE");
+            Assert.False(cancel);
+            Assert.Equal(new[] { "TRUE", "FALSE", "TRUE" }, new[] { Value(p, "_IstFettSchrift"), Value(p, "_IstKursivSchrift"), Value(p, "_IstDruck") });
+
+            Run(new MacroProcessArtikelstammNaehrwerte(), man, out cancel, out var message, "_Methode=ArtikelstammNaehrwertGetDruckKennzeichen", "_ID=6",
+                "_IstFettSchrift=FALSE", "_IstKursivSchrift=FALSE", "_IstDruck=FALSE");
+            Assert.True(cancel);
+            Assert.Contains("6 existiert nicht", message);
+        }
+
+        // ETI-15
+        [Fact]
+        public void NewEanIsTheNextFreeOneAndAnEanOfAnotherArticleIsRefused()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var p = Run(new MacroProcessArtikelstammEAN(), man, out var cancel, out _, "_Methode=ArtikelstammEANAutovergabe", "_Artikelnummer=E-200",
+                "_AuspraegungId=0", "_EANNummer=", "_EANNummerArtStamm=", "_EANNummernkreisIsFull=FALSE");
+            Assert.False(cancel);
+            Assert.Equal("4012345678918", Value(p, "_EANNummer"));
+
+            Run(new MacroProcessArtikelstammEAN(), man, out cancel, out var message, "_Methode=ArtikelstammEANCheckExistingEANNummer", "_Artikelnummer=E-200",
+                "_AuspraegungId=0", "_EANNummer=4012345678901");
+            Assert.True(cancel);
+            Assert.Contains("E-100", message);
+        }
     }
 }
