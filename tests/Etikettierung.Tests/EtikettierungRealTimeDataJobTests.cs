@@ -92,5 +92,20 @@ namespace Etikettierung.Tests
             Assert.True(cancel);
             Assert.Contains("E-100", message);
         }
+
+        // ETI-17
+        [Fact]
+        public void DefaultLabelCountsAreAddedForTheArticlesAndOverwrittenOnlyWhereAsked()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-gruppen.sql");
+            string[] Args(int anzahl, bool ueberschreiben, bool vk) => new[] { "ArtikelnummerVon=E-100", "ArtikelnummerBis=E-999", "ArtikelgruppeVon=", "ArtikelgruppeBis=",
+                "Anzahl=" + anzahl, "WerteUeberschreiben=" + ueberschreiben, "Stammdaten=TRUE", "Einkaufsbereich=FALSE", "Verkaufsbereich=" + vk, "Fertigungsbereich=FALSE", "StandardAnzahl=FALSE" };
+            Run(new MacroProcessGrundlagenAnzahlEtiketten(), man, out var cancel, out _, Args(3, false, true));
+            Assert.False(cancel);
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 3 AND FaktorVK = 3 AND FaktorEK IS NULL"));
+
+            Run(new MacroProcessGrundlagenAnzahlEtiketten(), man, out cancel, out _, Args(5, true, false));
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 5 AND FaktorVK = 3"));
+        }
     }
 }
