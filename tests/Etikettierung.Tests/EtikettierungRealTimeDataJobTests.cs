@@ -107,5 +107,22 @@ namespace Etikettierung.Tests
             Run(new MacroProcessGrundlagenAnzahlEtiketten(), man, out cancel, out _, Args(5, true, false));
             Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 5 AND FaktorVK = 3"));
         }
+
+        // ETI-14
+        [Fact]
+        public void AssetLabelsGoToTheReportEngineWithReportPrinterAndCount()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("eti-seed.sql");
+            // the macro class is internal: made as the host makes it, by its name
+            var macro = (MacroProcessBase)System.Activator.CreateInstance(typeof(GetUserReportPrinter).Assembly.GetType(typeof(GetUserReportPrinter).Namespace + ".EtikettenDruckAnlagen"), true);
+            Run(macro, man, out var cancel, out _, "AnlageVon=A-1", "AnlageBis=A-9", "GruppeVon=", "GruppeBis=", "Anzahl=2",
+                "Bericht=Anlagenetikett", "Drucker=Zebra-01", "Vorschau=FALSE");
+            Assert.False(cancel);
+            var print = System.IO.File.ReadAllText(Assert.Single(System.IO.Directory.GetFiles(System.IO.Path.Combine(dir, "print"))));
+            Assert.Contains("Report: Anlagenetikett", print);
+            Assert.Contains("Printer: Zebra-01", print);
+            Assert.Contains("Copies: 2", print);
+        }
     }
 }
