@@ -60,5 +60,69 @@ namespace Etikettierung.Tests
             Assert.Equal("Zebra-02", Value(p, "_Drucker"));
             Assert.Equal("", Value(Run(new GetSetPreferences(), man, out _, out _, "_Method=Lesen", "_FormName=Andere", "_PreferenceDrucker="), "_Drucker"));
         }
+
+        // ETI-16
+        [Fact]
+        public void NutritionPrintFlagsComeFromTheStoredValueAndAnUnknownIdCancels()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-naehrwerte.sql");
+            var p = Run(new MacroProcessArtikelstammNaehrwerte(), man, out var cancel, out _, "_Methode=ArtikelstammNaehrwertGetDruckKennzeichen", "_ID=5",
+                "_IstFettSchrift=FALSE", "_IstKursivSchrift=TRUE", "_IstDruck=FALSE");
+            Assert.False(cancel);
+            Assert.Equal(new[] { "TRUE", "FALSE", "TRUE" }, new[] { Value(p, "_IstFettSchrift"), Value(p, "_IstKursivSchrift"), Value(p, "_IstDruck") });
+
+            Run(new MacroProcessArtikelstammNaehrwerte(), man, out cancel, out var message, "_Methode=ArtikelstammNaehrwertGetDruckKennzeichen", "_ID=6",
+                "_IstFettSchrift=FALSE", "_IstKursivSchrift=FALSE", "_IstDruck=FALSE");
+            Assert.True(cancel);
+            Assert.Contains("6 existiert nicht", message);
+        }
+
+        // ETI-15
+        [Fact]
+        public void NewEanIsTheNextFreeOneAndAnEanOfAnotherArticleIsRefused()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var p = Run(new MacroProcessArtikelstammEAN(), man, out var cancel, out _, "_Methode=ArtikelstammEANAutovergabe", "_Artikelnummer=E-200",
+                "_AuspraegungId=0", "_EANNummer=", "_EANNummerArtStamm=", "_EANNummernkreisIsFull=FALSE");
+            Assert.False(cancel);
+            Assert.Equal("4012345678918", Value(p, "_EANNummer"));
+
+            Run(new MacroProcessArtikelstammEAN(), man, out cancel, out var message, "_Methode=ArtikelstammEANCheckExistingEANNummer", "_Artikelnummer=E-200",
+                "_AuspraegungId=0", "_EANNummer=4012345678901");
+            Assert.True(cancel);
+            Assert.Contains("E-100", message);
+        }
+
+        // ETI-17
+        [Fact]
+        public void DefaultLabelCountsAreAddedForTheArticlesAndOverwrittenOnlyWhereAsked()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-gruppen.sql");
+            string[] Args(int anzahl, bool ueberschreiben, bool vk) => new[] { "ArtikelnummerVon=E-100", "ArtikelnummerBis=E-999", "ArtikelgruppeVon=", "ArtikelgruppeBis=",
+                "Anzahl=" + anzahl, "WerteUeberschreiben=" + ueberschreiben, "Stammdaten=TRUE", "Einkaufsbereich=FALSE", "Verkaufsbereich=" + vk, "Fertigungsbereich=FALSE", "StandardAnzahl=FALSE" };
+            Run(new MacroProcessGrundlagenAnzahlEtiketten(), man, out var cancel, out _, Args(3, false, true));
+            Assert.False(cancel);
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 3 AND FaktorVK = 3 AND FaktorEK IS NULL"));
+
+            Run(new MacroProcessGrundlagenAnzahlEtiketten(), man, out cancel, out _, Args(5, true, false));
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 5 AND FaktorVK = 3"));
+        }
+
+        // ETI-14
+        [Fact]
+        public void AssetLabelsGoToTheReportEngineWithReportPrinterAndCount()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            var man = EtiDatabase.Open("eti-seed.sql");
+            // the macro class is internal: made as the host makes it, by its name
+            var macro = (MacroProcessBase)System.Activator.CreateInstance(typeof(GetUserReportPrinter).Assembly.GetType(typeof(GetUserReportPrinter).Namespace + ".EtikettenDruckAnlagen"), true);
+            Run(macro, man, out var cancel, out _, "AnlageVon=A-1", "AnlageBis=A-9", "GruppeVon=", "GruppeBis=", "Anzahl=2",
+                "Bericht=Anlagenetikett", "Drucker=Zebra-01", "Vorschau=FALSE");
+            Assert.False(cancel);
+            var print = System.IO.File.ReadAllText(Assert.Single(System.IO.Directory.GetFiles(System.IO.Path.Combine(dir, "print"))));
+            Assert.Contains("Report: Anlagenetikett", print);
+            Assert.Contains("Printer: Zebra-01", print);
+            Assert.Contains("Copies: 2", print);
+        }
     }
 }
