@@ -28,6 +28,8 @@ namespace Renlarex.Core.Tools
         public const int IdPpsSeriennummernvergabe = 59015;
         public const int IdPpsTeilfertigmeldungKostenberechnungsArt = 59016;
         public const int IdPpsRueckmeldungenRuestzeiten = 59017;
+        // old (-1) or new document capture (058, 101)
+        public const int IdBelegerfassungAltNeu = 59023;
 
         /// <summary>The company's name (property 1, as the host runner writes it).</summary>
         public string MandantBezeichnung => ConversionHelper.ToString(_manager.GetValue(1));
@@ -53,6 +55,7 @@ namespace Renlarex.Core.Tools
         public short GetPpsTeilfertigmeldungKostenberechnungsArt() => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, 0);
         public short GetPpsTeilfertigmeldungKostenberechnungsArt(short defaultValue) => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, defaultValue);
         public short GetPpsRueckmeldungenRuestzeiten(short defaultValue) => Get(IdPpsRueckmeldungenRuestzeiten, defaultValue);
+        public short BelegerfassungAltNeu { get => Get(IdBelegerfassungAltNeu, 0); set => _set[IdBelegerfassungAltNeu] = value; }
 
         /// <summary>Hand-over of invoices to accounting (property 1010).</summary>
         public short SchnittstelleRechnungswesenRechnungsuebergabe => _manager.GetShortValue(1010);
