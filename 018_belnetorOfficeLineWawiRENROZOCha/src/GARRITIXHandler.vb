@@ -36,7 +36,7 @@ Public Class GARRITIXHandler
                  GarritixDefinitionManager.GarritixListId.ProduktionsauftragPositionLoadAfter
                 ' Only position-level contexts are handled. A document-level context does
                 ' nothing, and bResult keeps its default False.
-                If TypeOf context Is GarritixContextBeleg Then
+                If TypeOf context Is Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBeleg Then
                 Else
                     bResult = PositionLoad(CType(context, GarritixContextBelegPosition))
                 End If
@@ -111,7 +111,7 @@ Public Class GARRITIXHandler
 
     Private Sub AfterFibuUebergabe(ctx As IGarritixContext)
         Dim garritixContext As GarritixContextPelriroUebergabe = CType(ctx, GarritixContextPelriroUebergabe)
-        Dim oBeleg As Beleg = BasicFunctions.GetChargenBeleg(garritixContext.Mandant, garritixContext.Beleg)
+        Dim oBeleg As Renlarex.OfficeLine.Wawi.BelegEngine.Beleg = BasicFunctions.GetChargenBeleg(garritixContext.Mandant, garritixContext.Beleg)
 
 
         ' Each batch is kept once per article, variant and batch, as

@@ -795,7 +795,7 @@ Public Class SonderFunctions
                 ' then "48" in 2024.
                 sFormula = strChargennummer.Substring(strChargennummer.IndexOf("[") + 1, strChargennummer.IndexOf("]") - strChargennummer.IndexOf("[") - 1)
                 sReplace = "[" & sFormula & "]"
-                strChargennummer = strChargennummer.Replace(sReplace.ToString, CType(New Expression(sFormula).Evaluate(), String))
+                strChargennummer = strChargennummer.Replace(sReplace.ToString, CType(New NCalc.Expression(sFormula).Evaluate(), String))
             Loop
 
             If lChargennummerRegel = abaEnumChargen.ChargennummerRegelnArtikel.Betriebsmittel Then

@@ -16,5 +16,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 
         public BelegPosition PositionFrom { get; }
         public BelegPosition PositionTo { get; }
+        /// <summary>The document the values are copied into.</summary>
+        public Beleg Beleg => PositionTo?.Parent ?? PositionFrom?.Parent;
     }
 }

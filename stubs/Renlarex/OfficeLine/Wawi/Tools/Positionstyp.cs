@@ -68,6 +68,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Stücklistenartikel = Stkl,
         Variantenartikel = Artikel,
         // name of the price entry (058): a text article line, kept apart from Artikel as its filter lists both
-        Textait = 29
+        Textait = 29,
+        // name of the batch handlers (018)
+        abaEnumPositionsTypArtikel = Artikel
     }
 }
