@@ -48,7 +48,10 @@ namespace belnetor.Mde
         // names of 074: the MDE (standard) tables; a document saved again under new keys / added
         Mde = Standard,
         NewKeys = Standard,
-        Add = Standard
+        Add = Standard,
+        // names of 078 (SollBelegeHandler): the document as captured / its history
+        Blank = Standard,
+        History = Historie
     }
 
     public static class UserFields
@@ -109,7 +112,14 @@ namespace belnetor.Mde
         /// </summary>
         MdeStuecklistenTypPpsRessourcenliste = 11,
         // name of 074 (MdeBuildAbf: a bill of materials with sub positions)
-        Stueckliste = MdeStuecklistenTypProduktion
+        Stueckliste = MdeStuecklistenTypProduktion,
+        // names of 078: plain line; production list (resource list: feedback, fixed parts list); head of a list;
+        // trade list whose components all leave stock
+        Keine = MdeStuecklistenTypKeineStueckliste,
+        Fertigmeldung = MdeStuecklistenTypPpsRessourcenliste,
+        Rigid = MdeStuecklistenTypProduktion,
+        Kopf = MdeStuecklistenTypProduktion,
+        AbgangAlleKomponenten = MdeStuecklistenTypHandel
     }
 
     /// <summary>
@@ -289,7 +299,9 @@ namespace belnetor.Mde
         KomPalette = VersandeinheitSortenrein,
         Mischpalette = VersandeinheitMisch,
         // name of 074 (MdeBuildAbf: shipping printer, step 7 label)
-        EtiketteSchritt7Versand = Verkauf
+        EtiketteSchritt7Versand = Verkauf,
+        // name of 078 (PalettenPrintEngine: picking pallet)
+        Kommissionierpalette = VersandeinheitSortenrein
     }
 
     /// <summary>
@@ -308,7 +320,13 @@ namespace belnetor.Mde
         VeAuswahlManuell = 4,
         VeAuswahlAuto = 5,
         PachfachKommissionierung = 6,
-        ErzeugenNurMitOnlineKommissionierung = 7
+        ErzeugenNurMitOnlineKommissionierung = 7,
+        // names of 078: plain (none) / pack into a new parent / separate / split parent and children / online picking
+        Standard = KeineWirkung,
+        Verpacken = Erzeugen,
+        Trennung = EntfernenVater,
+        PalInPalTrennen = EntfernenKinder,
+        OnlinePicking = ErzeugenNurMitOnlineKommissionierung
     }
 
     /// <summary>
@@ -412,7 +430,26 @@ namespace belnetor.Mde
         // name of 074 (MdeBuildPpsGfm: the production order's reference number scanned as article line)
         PpsReferenzNummer = Artikel,
         // name of 062 (MDE labels)
-        Artikelposition = Artikel
+        Artikelposition = Artikel,
+        // names of 078: article lines (receipt, removal, production, factor, ERP document lines); the parent
+        // of a compound and its target carrier (compound end); a pallet line; compartment start/end
+        Normal = Artikel,
+        Normal2Quittung = Artikel,
+        Wareneingang = Artikel,
+        LagerOut = Artikel,
+        PpsArtikel = Artikel,
+        Faktor = Artikel,
+        BelnetorBelegPosition = Artikel,
+        BelnetorBelegPositionChanged = Artikel,
+        MasterPal = Palette,
+        Vater = VerbundEnde,
+        ZielLBPos = VerbundEnde,
+        PackfachAnfang = KommissionierungStart,
+        PackfachEnde = KommissionierungEnde,
+        // names of 078 that VerbundCreator / OnlineProduktionPps tell apart from the lines above
+        MasterPalZielLBPos = 1005,
+        MasterBetrag = 1006,
+        AutomatischeRm = 3003
     }
 
     /// <summary>
@@ -484,6 +521,14 @@ namespace belnetor.Mde
         SollPosByEveryArticleOnStartEnd = 6,
         // name of 074 (PrebilderPipelineFactory)
         KeineProduktion = None,
+        // names of 078 (OnlineProduktionPps): material from the parts list / resource list / first component,
+        // each on start, and the same on start and end
+        Ma = SollPosByMdePosStuecklisteOnStart,
+        Rml = SollPosByRessListeOnStart,
+        Maql = SollPosByEveryArticleOnStart,
+        MaSn = SollPosByMdePosStuecklisteOnStartEnd,
+        RmlSn = SollPosByRessListeOnStartEnd,
+        MaqlSn = SollPosByEveryArticleOnStartEnd,
     }
 
     public enum MdeKommissionierstatus : short

@@ -18,6 +18,9 @@ namespace belnetor.RENROZO.Paletten
         public bool ForceSplitFullPalette { get; set; }
         public bool IgnoreWarnungen { get; set; }
         public bool RemoveEmptyChildPaletten { get; set; } = true;
+        // set by 078 from the MDE document type
+        public bool PalettenLagerplatzAktualizieren { get; set; }
+        public bool IstVerteiltePalettenZusammenfassen { get; set; }
 
         public void SetLagerWirkung(PalLagerwirkung lagerWirkung)
         {

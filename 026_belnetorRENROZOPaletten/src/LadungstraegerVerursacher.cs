@@ -9,6 +9,10 @@ namespace belnetor.RENROZO.Paletten
         Lieferung = 1,
         Ruecklieferung = 2,
         // name of 095
-        Rueckgabe = Ruecklieferung
+        Rueckgabe = Ruecklieferung,
+        // names of 078: computed by the manager (skipped) / taken over from the MDE document / given back to the place
+        None = Automatisch,
+        MdeBeleg = Lieferung,
+        Lagerplatz = Ruecklieferung
     }
 }

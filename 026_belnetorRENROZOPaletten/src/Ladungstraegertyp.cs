@@ -8,6 +8,8 @@ namespace belnetor.RENROZO.Paletten
         Ladungstraeger = 0,
         Lagentrenner = 1,
         // name of 094 (applicator import): a plain load carrier
-        Typ1_Normal = Ladungstraeger
+        Typ1_Normal = Ladungstraeger,
+        // name of 078
+        Allgemein = Ladungstraeger
     }
 }

@@ -11,6 +11,10 @@ namespace belnetor.RENROZO.Paletten
         Umbuchung = 2,
         // names of 095
         Abgang = Entnahme,
-        ChangeNothing = None
+        ChangeNothing = None,
+        // names of 078; AusEinlagernGegenbuchen: the units take the MDE document type's own stock effect
+        NoAction = None,
+        KeineAktion = None,
+        AusEinlagernGegenbuchen = 3
     }
 }

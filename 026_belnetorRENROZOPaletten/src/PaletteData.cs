@@ -135,6 +135,9 @@ namespace belnetor.RENROZO.Paletten
             }, trans).ToList();
         }
 
+        /// <summary>The quantity changes of this run on the pallets read so far (PalettenCache.GetDelta), for 078.</summary>
+        public PalPosReferenceItemCollection GetProcessingDelta() => _palettenStamm.GetDelta();
+
         public void SaveStamm(IDbConnection conn, IDbTransaction trans)
         {
             foreach (var palette in _palettenStamm.Paletten)

@@ -46,6 +46,13 @@ namespace belnetor.RENROZO.Paletten
         public DateTime? GescanntDatum { get; set; }
         public short? Sperrgrund { get; set; }
         public int? BewegungsId { get; set; }
+        // dimensions, layers and compartment that 078 sets from the hand-held's capture
+        public decimal? Laenge { get; set; }
+        public decimal? Breite { get; set; }
+        public decimal? Hoehe { get; set; }
+        public int? AnzahlLagen { get; set; }
+        public int? AnzahlIEKartonProLage { get; set; }
+        public string Packfach { get; set; }
         // customer and supplier of the document the pallet lies on (095 fills them from the document)
         public string Kunde { get; set; }
         public string KundeMatchcode { get; set; }
@@ -88,6 +95,10 @@ namespace belnetor.RENROZO.Paletten
         /// <summary>Pallets lying on this one (their VaterVersandeinheit is this pallet).</summary>
         [SqlIgnoreProperty]
         public PaletteItemCollection ChildPaletten { get; internal set; } = new PaletteItemCollection();
+
+        /// <summary>The pallet this one lies on, once SetVaterPalette joined them (078).</summary>
+        [SqlIgnoreProperty]
+        public PaletteItem VaterPalette { get; private set; }
         public byte[] Timestamp { get; set; }
 
         [SqlIgnoreProperty]
@@ -109,6 +120,23 @@ namespace belnetor.RENROZO.Paletten
         {
             return $"{versandeinheit}:{belegjahr}";
         }
+
+        /// <summary>The shipping unit and year of a CollectionKey (078).</summary>
+        public static PaletteKey GetPaletteKey(string collectionKey)
+        {
+            var parts = collectionKey.Split(':');
+            return new PaletteKey { Versandeinheit = long.Parse(parts[0]), Belegjahr = short.Parse(parts[1]) };
+        }
+
+        // the measures captured on the hand-held (078)
+        public void SetNettoGewicht(decimal value) => Nettogewicht = value;
+        public void SetTaraGewicht(decimal value) => Taragewicht = value;
+        public void SetBruttoGewicht(decimal value) => Bruttogewicht = value;
+        public void SetLaenge(decimal value) => Laenge = value;
+        public void SetBreite(decimal value) => Breite = value;
+        public void SetHoehe(decimal value) => Hoehe = value;
+        public void SetAnzahlKartonProLage(int value) => AnzahlLagen = value;
+        public void SetAnzahlIEKartonProLage(int value) => AnzahlIEKartonProLage = value;
 
         /// <summary>
         /// deep: with positions (batches, serial numbers, subpositions) and load carriers; else the head alone.
@@ -136,6 +164,7 @@ namespace belnetor.RENROZO.Paletten
             VaterVersandeinheit = vater.Versandeinheit;
             VaterBelegjahr = vater.Belegjahr;
             VaterVersandeinheitFormatiert = vater.VersandeinheitFormatiert;
+            VaterPalette = vater;
             if (!vater.ChildPaletten.Contains(CollectionKey))
                 vater.ChildPaletten.Add(this);
         }
@@ -148,6 +177,7 @@ namespace belnetor.RENROZO.Paletten
             VaterVersandeinheit = null;
             VaterBelegjahr = null;
             VaterVersandeinheitFormatiert = null;
+            VaterPalette = null;
         }
 
         /// <summary>

@@ -18,6 +18,10 @@ namespace belnetor.RENROZO.Paletten
         Yes = ErrorMessageNotInBestand,
         Warn = WarningMessageNotInBestand,
         YesZugang = ErrorMessageInBestand,
-        WarnZugang = WarningMessageInBestand
+        WarnZugang = WarningMessageInBestand,
+        // names of 078 (MDE document types' PruefPalInBest)
+        NichtPruefen = NoMessage,
+        IgnoriereUnterschreitung = NoMessage,
+        AbbruchWennKeinerDa = ErrorMessageNotInBestand
     }
 }

@@ -33,6 +33,9 @@ namespace belnetor.RENROZO.Paletten
         MovePalette = 20,
         AfterMovePalette = 21,
         // name of 090: units booked by a production feedback
-        RueckmeldungArtikel = Produktion
+        RueckmeldungArtikel = Produktion,
+        // names of 078
+        MDE = Mde,
+        ReferenceToInventurDetails = Inventur
     }
 }

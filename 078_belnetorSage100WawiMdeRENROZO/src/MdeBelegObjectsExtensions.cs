@@ -47,7 +47,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
         public static void SetPalette(this MdeBelegPosition pos, PaletteItem pal, PalettenManager palMgr)
         {
             // Reuses the first reference and the first pallet entry, or creates them with keys 0.
-            if (pos.PosType != MdePositionTypes.Palette) throw new NotSupportedException("Allowed only for PositionTyp Palette");
+            if (pos.PosType != MdePositionsType.Palette) throw new NotSupportedException("Allowed only for PositionTyp Palette");
 
             var mdeRef = pos.Referenzen.Any() ? pos.Referenzen[0] : pos.AddReferenz();
             var mdePal = mdeRef.Paletten.Any() ? mdeRef.Paletten[0] : mdeRef.AddPalette(0, 0, 0);
@@ -116,7 +116,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
                 menge.Chargen.ToList().ForEach(c => chargen.Add(new ChargePositionItem() { Charge = c.Charge }));
                 // The expiry year is the fiscal year of the document date's period; a missing date
                 // falls back to DateTime's default value.
-                var verfallsBelId = builder.Mandant.PeriodenManager.Perioden.Date2Periode(builder.VorbereiteterBeleg.Belegdatum.GetValueOrDefault().Date).Jahr.ToInt16();
+                var verfallsBelId = (short)(builder.Mandant.PeriodenManager.Perioden.Date2Periode(builder.VorbereiteterBeleg.Belegdatum.GetValueOrDefault().Date).GetValueOrDefault() / 1000);
                 var pal = palMgr.CreatePalette(builder.Mandant.MainDevice.RealConnection(), builder.Mandant.MainDevice.RealTransaction(), builder.Mandant.Id, builder.VorbereiteterBeleg.Belegdatum.GetValueOrDefault(),
                     mdePosRef.Parent.ArtikelItem, mdePosRef.Parent.AuspraegungID, new MengePositionItem { LagerPlatzId = menge.LagerPlatzId, Chargen = chargen, Seriennummern =menge.Seriennummern }, 0, verfallsBelId, null, 0, lt);
 
@@ -138,7 +138,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
                 // Release status and load carrier data need ProdAuftragNr, so these calls must
                 // come after it is assigned.
                 PaletteDataFunctions.InitFreigabeStatus(builder.Mandant.MainDevice.RealConnection(), builder.Mandant.MainDevice.RealTransaction(), builder.Mandant.Id, palMgr.MitarbeiterNummer, palStamm, builder.ChargenToInsertIfNotExists.Values.ToList(), builder.SeriennummernToInsertIfNotExists.Values.ToList());
-                PaletteDataFunctions.InitLadungstraegerRowe(builder.Mandant.MainDevice.RealConnection(), builder.Mandant.MainDevice.RealTransaction(), builder.Mandant.Id, palStamm.ProdAuftragNr.GetValueOrDefault(), palStamm);
+                PaletteDataFunctions.InitLadungstraegerCyreren(builder.Mandant.MainDevice.RealConnection(), builder.Mandant.MainDevice.RealTransaction(), builder.Mandant.Id, palStamm.ProdAuftragNr.GetValueOrDefault(), palStamm);
                 Helpers.PalettenHelper.SetPalStammDetails(mdePosRef.Parent, palMgr, palStamm);
 
                 // Taragewicht nicht vergessen - Referenzen hintereinander abarbeiten. So bleiben die Paletten verschiedener Artikel beisammen

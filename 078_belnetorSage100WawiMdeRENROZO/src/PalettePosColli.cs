@@ -40,9 +40,9 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
         /// </summary>
         private static readonly string _clause = "Mandant = @Mandant and BelId = @BelID and BelPosID = @BelPosID and BelPosStID = @BelPosStID and ColliID=@ColliID";
         private static readonly string _insertStatementEK =
-            SqlBuilder.GetSqlUpsertString(new PalettePosColli(), "abaEKPalettenPosCollis", _clause: _clause);
+            SqlBuilder.GetSqlUpsertString(new PalettePosColli(), "abaEKPalettenPosCollis", clause: _clause);
         private static readonly string _insertStatementVK =
-            SqlBuilder.GetSqlUpsertString(new PalettePosColli(), "abaVKPalettenPosCollis", _clause: _clause);
+            SqlBuilder.GetSqlUpsertString(new PalettePosColli(), "abaVKPalettenPosCollis", clause: _clause);
 
         /// <summary>
         /// Purchase capture (Bestellen) reads the EK table, every other capture type the VK table.

@@ -5,7 +5,10 @@ using belnetor.Sage100.Wawi.Mde.Print;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Builders;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
 using belnetor.Shared.Data;
+using belnetor.Shared.FromSage;
 using Renlarex.Core.Tools;
+using belnetor.Sage100.Integration;
+using Renlarex.Core.ServerEnvironment;
 using Renlarex.OfficeLine.Data.DatabaseQueryTables.Main;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
@@ -28,7 +31,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
         private static IEnumerable<PaletteItem> FilterAbfPaletten(Mandant man, Beleg beleg, IEnumerable<PaletteItem> paletten, PalettenManager palMgr, string druckPalettenKennzeichen)
         {
             //Anbrüche ausfiltern wenn verkauft wird
-            if (beleg.Erfassungsart == (int)MdeFlusssteuerungBelegArt.Auftrag)
+            if (beleg.Erfassungsart == Erfassungsart.Auftrag)
             {
                 // An explicit mark passed by the caller takes precedence over the customer's
                 // master data field; the field is read only when the mark is empty or whitespace.
@@ -116,14 +119,14 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
             {
                 // Sales and goods receipt documents write their handles into separate VK and EK
                 // fields, so one palette can carry links to both sides.
-                if (abfBeleg.Erfassungsart == (int)MdeFlusssteuerungBelegArt.Auftrag)
+                if (abfBeleg.Erfassungsart == Erfassungsart.Auftrag)
                 {
                     item.BelIDVK = abfBeleg.Handle;
                     item.BelegnummerVK = abfBeleg.BelegnummerFormatiert;
                     item.VorIdVk = abfBeleg.VorgangsHandle;
                 }
 
-                if (abfBeleg.Erfassungsart == (int)MdeFlusssteuerungBelegArt.Wareneingang)
+                if (abfBeleg.Erfassungsart == Erfassungsart.Wareneingang)
                 {
                     item.BelIDEK = abfBeleg.Handle;
                     item.BelegnummerEK = abfBeleg.BelegnummerFormatiert;

@@ -1258,6 +1258,8 @@ Public Class GesamtRueckmeldung
         ' the names 155 GesamtFM gives: once (full quantity if nothing booked yet), the open remainder
         Einmal = IstGleichSollBeiNichtVorhandenerRueckmeldung
         Standard = RestZuSoll
+        ' name of 078 (online production): the remainder with every completion
+        BeiJederRueckmeldung = RestZuSoll
     End Enum
 
 End Class

@@ -32,6 +32,8 @@ Partial Public Class Rueckmeldung
         AutomatischMitArbeitsgang = -1
         ManuellOderGesamtfertigmeldung = 0
         Manuell = 0
+        ' name of 078 (online production): the total completion books no material (it goes with the operations)
+        KeineEntnahmeBuchen = AutomatischMitArbeitsgang
     End Enum
 
     Public Enum MaterialZugangArten As Short
@@ -44,6 +46,8 @@ Partial Public Class Rueckmeldung
         ' the names 155 GesamtFM gives: no receipt (unset), receipt with the total completion
         Keine = 0
         Zugang = BeiGesamtRueckmeldung
+        ' name of 078 (online production): the receipt comes with this order's total completion
+        VondiesemFAbeleg = BeiGesamtRueckmeldung
     End Enum
 
 #End Region

@@ -67,7 +67,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			NichtErfassbar = Negativ,
 			Endgueltig = Positiv,
 			Temporaer = KeineAberUebernahmeAusRefBeleg,
-			KommitWirkung = Negativ
+			KommitWirkung = Negativ,
+			// name of the MDE pallets (078): a reservation the disposition counts
+			InDisposition = Positiv
 		}
 
         public enum SecurityApps : int

@@ -17,6 +17,8 @@ namespace belnetor.Sage100.Integration.Lager.Inventur
         public short Jahr { get; set; }
         public int ZaehllisteID { get; set; }
         public string Zaehlliste { get; set; }
+        /// <summary>The count date of the list (Zaehldatum), as 078 reads it.</summary>
+        public DateTime? Erfassungsdatum { get; set; }
         public UserDefinedFieldValueCollection UserDefinedFields { get; } = new UserDefinedFieldValueCollection();
     }
 
@@ -31,7 +33,7 @@ namespace belnetor.Sage100.Integration.Lager.Inventur
             var row = conn.Query("select * from " + Table(tableMode) + " where Mandant = @Mandant and ZaehllisteID = @ZaehllisteID",
                 new { Mandant = mandant.Id, ZaehllisteID = zaehllisteId }, mandant.MainDevice.RealTransaction()).FirstOrDefault() as System.Collections.Generic.IDictionary<string, object>;
             if (row == null) return null;
-            var item = new InventurBelegItem { Mandant = mandant.Id, ZaehllisteID = zaehllisteId, Jahr = Convert.ToInt16(row["Jahr"]), Zaehlliste = row["Zaehlliste"] as string };
+            var item = new InventurBelegItem { Mandant = mandant.Id, ZaehllisteID = zaehllisteId, Jahr = Convert.ToInt16(row["Jahr"]), Zaehlliste = row["Zaehlliste"] as string, Erfassungsdatum = row["Zaehldatum"] as DateTime? };
             foreach (var col in row.Where(c => c.Key.StartsWith("USER_", StringComparison.OrdinalIgnoreCase)))
                 item.UserDefinedFields.Add(new UserDefinedField(col.Key, col.Key, 0, false, null, true, null) { Value = col.Value });
             return item;

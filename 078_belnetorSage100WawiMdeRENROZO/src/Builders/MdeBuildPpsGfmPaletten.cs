@@ -62,7 +62,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
             {
                // The lookup does not depend on the pallet, so the result is the same on every
                // pass.
-               var rmHE = gesFm.Rueckmeldungen.Find(r => r.RueckmeldungTyp == (int)PpsRueckmeldungsTyp.HE && r.BelegHandle == gesFm.FaBeleg.BelegHandle);
+               var rmHE = gesFm.Rueckmeldungen.Find(r => r.RueckmeldungTyp == (int)RueckmeldungTypType.Artikel && r.BelegHandle == gesFm.FaBeleg.BelegHandle);
 
                if (rmHE == null || string.IsNullOrWhiteSpace(rmHE.Artikelnummer))
                    return;
@@ -141,7 +141,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
             PpsRmManager = new PpsRmManager(Mandant, PpsRmData.GetConfig(Mandant), PalettenManager);
 
             // Only feedback records of type A take part in the pallet assignment.
-            foreach (Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung rm in GesamtFms.SelectMany(g => g.Rueckmeldungen.Where(r => r.RueckmeldungTyp == (int)PpsRueckmeldungsTyp.A)))
+            foreach (Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung rm in GesamtFms.SelectMany(g => g.Rueckmeldungen.Where(r => r.RueckmeldungTyp == (int)RueckmeldungTypType.Artikel)))
                 PpsRmManager.Prepare(rm, null);
         }
 

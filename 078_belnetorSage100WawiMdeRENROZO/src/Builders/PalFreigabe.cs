@@ -13,6 +13,7 @@ using Renlarex.OfficeLine.Shared;
 using System.Linq;
 using belnetor.Shared.Data;
 using FreigabeStatusCommand = belnetor.RENROZO.FreigabeStatusCommand;
+using ChargeData = belnetor.RENROZO.Chargen.ChargeData;
 
 namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
 {

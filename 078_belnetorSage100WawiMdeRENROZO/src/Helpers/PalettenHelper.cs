@@ -10,6 +10,8 @@ using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
 
+using belnetor.Sage100.Integration;
+
 namespace belnetor.Sage100.Wawi.Mde.RENROZO.Helpers
 {
     public static class PalettenHelper
@@ -25,7 +27,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Helpers
             if (belegPosition == null) return false;
 
             // A header without capture date falls back to default(DateTime) rather than failing.
-            InventurBelegItem header = InventurBelegData.Get(mandant, zaehllisteId, InventurTableMode.InventurDetail, false);
+            InventurBelegItem header = InventurBelegData.Get(mandant, zaehllisteId, InventurTableMode.Standard, false);
 
             var pm = new PalettenManagerInventur(
                 mandant,
@@ -33,7 +35,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Helpers
                 header.Erfassungsdatum ?? default,
                 header.Jahr,
                 zaehllisteId,
-                TrackingEventType.ReferenceToInventurDetails);
+                TrackingEventType.ReferenceToInventurDetails, null, null, null);
 
             var palettenItemCollection = pm.GetPaletten(belegPosition);
 
@@ -118,7 +120,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Helpers
                 palStamm.IstVerarbeitet2Fertigmeldung = true;
                 palStamm.IstScanVerarbeitet = true;
                 palStamm.GescanntDatum = mdePos.Parent.Belegdatum;
-                PaletteDataFunctions.InitLadungstraegerRowe(mandant.MainDevice.RealConnection(), mandant.MainDevice.RealTransaction(), mandant.Id, rm.BelegHandle, palStamm);
+                PaletteDataFunctions.InitLadungstraegerCyreren(mandant.MainDevice.RealConnection(), mandant.MainDevice.RealTransaction(), mandant.Id, rm.BelegHandle, palStamm);
             }
         }
 

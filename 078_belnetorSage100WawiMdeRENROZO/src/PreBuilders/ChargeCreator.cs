@@ -14,6 +14,8 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
   using Renlarex.Core.Tools;
   using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
   using Renlarex.OfficeLine.Shared;
+  using ChargeData = belnetor.RENROZO.Chargen.ChargeData;
+  using ChargeGeneratorsFactory = belnetor.Sage100.Wawi.RENROZO.Chargen.Helper.ChargeGeneratorsFactory;
 
   public partial class ChargeCreator : belnetor.Sage100.Wawi.Mde.PreBuilders.ChargeCreator
   {
@@ -55,7 +57,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
       // Only the production build engine provides the order document; otherwise only the order
       // handle from the document head is used.
-      if (mdeBuilder is Builders.IMdeBuildEnginePps mdeBuildEnginePps)
+      if (mdeBuilder is Mde.Builders.IMdeBuildEnginePps mdeBuildEnginePps)
       {
         // The last argument is true only for documents flagged "GF2".
         faBeleg = mdeBuildEnginePps.FaBelegManager.GetFaBeleg(mdeBuildEnginePps.Mandant, posRef.ReferenzBelID.GetValueOrDefault(), mdeBuilder.Beleg.Belegkennzeichen == "GF2");

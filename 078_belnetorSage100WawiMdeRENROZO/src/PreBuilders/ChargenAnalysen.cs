@@ -9,6 +9,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
   using belnetor.Sage100.Wawi.Mde.Builders;
   using belnetor.Sage100.Wawi.Mde.PreBuilders;
   using Renlarex.Core.Tools;
+  using belnetor.Sage100.Integration;
 
   /// <summary>
   /// Pre-builder that stores captured batch analysis values, updating one open record or inserting

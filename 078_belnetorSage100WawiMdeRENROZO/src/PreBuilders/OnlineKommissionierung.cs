@@ -216,7 +216,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
             if (pos.Parent.FaBelID.GetValueOrDefault() > 0)
             {
                 zielPal.ProdAuftragNr = pos.Parent.FaBelID.GetValueOrDefault();
-                PaletteDataFunctions.InitLadungstraegerRowe(mdeBuilder.Mandant.MainDevice.RealConnection(), mdeBuilder.Mandant.MainDevice.RealTransaction(), mdeBuilder.Mandant.Id, zielPal.ProdAuftragNr.GetValueOrDefault(), zielPal);
+                PaletteDataFunctions.InitLadungstraegerCyreren(mdeBuilder.Mandant.MainDevice.RealConnection(), mdeBuilder.Mandant.MainDevice.RealTransaction(), mdeBuilder.Mandant.Id, zielPal.ProdAuftragNr.GetValueOrDefault(), zielPal);
             }
 
             if (pos.Ladungstraegers.Any())

@@ -5,6 +5,7 @@ using belnetor.Mde;
 using belnetor.RENROZO.Chargen;
 using belnetor.RENROZO.Paletten;
 using belnetor.RENROZO.Seriennummern;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Pps;
 using belnetor.Sage100.Wawi.Mde.Builders;
@@ -13,6 +14,7 @@ using belnetor.Sage100.Wawi.Mde.PreBuilders;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Properties;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Helper;
 using belnetor.Shared.Data;
+using belnetor.Shared.FromSage;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data.Entities.Main;
 using Renlarex.OfficeLine.Data.Helper;
@@ -26,6 +28,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using Rueckmeldung = Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung;
 using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 using ChargeData = belnetor.RENROZO.Chargen.ChargeData;
+using ChargeGeneratorsFactory = belnetor.Sage100.Wawi.RENROZO.Chargen.Helper.ChargeGeneratorsFactory;
 using ChargeItem = belnetor.RENROZO.Chargen.ChargeItem;
 using SeriennummerData = belnetor.RENROZO.Seriennummern.SeriennummerData;
 using SeriennummerItem = belnetor.RENROZO.Seriennummern.SeriennummerItem;
@@ -219,7 +222,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 					sn
 				);
 
-				PaletteDataFunctions.InitLadungstraegerRowe(
+				PaletteDataFunctions.InitLadungstraegerCyreren(
 					_man.MainDevice.RealConnection(),
 					_man.MainDevice.RealTransaction(),
 					_man.Id,
@@ -495,7 +498,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 		{
 			// Asks for exactly one serial number per reference entry; a null result leaves the
 			// entry empty.
-			SeriennummerItem sn = SeriennummerGeneratorsFactory.GenerateSeriennummern(_man, posRef.Parent.ArtikelItem, posRef.Parent.AuspraegungID, 1)?.First();
+			SeriennummerItem sn = SeriennummerGeneratorsFactory.GenerateSeriennummern(_man.MainDevice.RealConnection(), _man.MainDevice.RealTransaction(), posRef.Parent.ArtikelItem, posRef.Parent.AuspraegungID, 1)?.First();
 			if (sn == null) return;
 
 			if (!refSn.Verfallsdatum.GetValueOrDefault().IsValidDateTime())

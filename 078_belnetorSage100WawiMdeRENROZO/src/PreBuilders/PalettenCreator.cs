@@ -11,6 +11,8 @@ using belnetor.Shared;
 using belnetor.Sage100.Wawi.Mde.RENROZO;
 using belnetor.Sage100.Wawi.Mde;
 using belnetor.Shared.Data;
+using belnetor.Shared.FromSage;
+using UserDefinedField = belnetor.Shared.Data.UserDefinedField;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared;
 using System.Collections.Generic;
@@ -48,7 +50,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
             var builder = (IMdeBuildEnginePaletten)mdeBuilder;
             var manager = builder.PalettenManager;
-            var mainVerursacherLadungstraeger = mdeBuilder.VorbereiteterBeleg.Ladungstraeger.Find(l => l.Verursacher == MdeVerursacherType.MdeBeleg);
+            var mainVerursacherLadungstraeger = mdeBuilder.VorbereiteterBeleg.Ladungstraeger.Find(l => l.Verursacher == (short)LadungstraegerVerursacher.MdeBeleg);
 
             // Besides article positions, positions of type 3001 are processed the same way.
             foreach (var pos in mdeBuilder.VorbereiteterBeleg.PositionenFlattern().Where(p => p.PosType == MdePositionsType.Artikel || (int)p.PosType == 3001))
@@ -66,7 +68,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
                 // Handling für VE VON Lp ohne LS
                 // VE WERDEN ANDERS ANGEBUCHT (auf (Lager-)LP, der auf der aktuellen Position war)
 
-                string vonLs = pos.Ladungstraegers.Find(b => b.Typ == MdePosLadungstraegerTyp.Lp && b.IstHauptLadungstraeger)?.Ladungstraeger;
+                string vonLs = pos.Ladungstraegers.Find(b => b.Typ == LadungstraegerTyp.Ladungstraeger && b.IstHauptLadungstraeger)?.Ladungstraeger;
                 if (!string.IsNullOrWhiteSpace(vonLs))
                 {
                     // The main load carrier's count is lowered by one because that carrier becomes

@@ -17,6 +17,7 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.Tools;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Properties;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 {

@@ -71,7 +71,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
                     // The result is the pallet quantity minus the scanned quantity at the pallet's
                     // storage location, so a positive part is stock removed and a negative part is
                     // stock added.
-                    menge.Substract(posReference.ToMengePositionItem(((PaletteShortItem)palPos.ParentPalette).LagerplatzID.GetValueOrDefault()), true);
+                    menge.Substract(posReference.ToMengePositionItem(((PaletteItem)palPos.ParentPalette).LagerplatzID.GetValueOrDefault()), true);
 
                     // Each sign gets its own posting, because one position can hold both an
                     // increase and a decrease.
@@ -90,7 +90,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
             // A negative difference becomes scrap. It is flipped to a positive amount because the
             // posting carries its type separately.
-            var rmType = menge.MengeBasis < decimal.Zero ? RueckmeldungType.Verschnitt : RueckmeldungType.Material;
+            var rmType = menge.MengeBasis < decimal.Zero ? RueckmeldungTypType.Verschnitt : RueckmeldungTypType.Material;
 
             if (menge.MengeBasis < decimal.Zero)
                 menge = menge.Revert();
@@ -105,7 +105,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
             palPos.SetMenge(menge);
             // The pallet quantity is set before the reference is stored, so the link records the
             // amount that was actually posted.
-            _mdeBuilderPal.PalettenManager.AddPalPosReference2PpsRm(palPos.ToPalPosReference(), rm, menge.LagerPlatzId, menge.LagerPlatzId);
+            _mdeBuilderPal.PalettenManager.AddPalPosReference2PpsRm(palPos.ToPalPosReference(), rm, menge.LagerPlatzId, menge.LagerPlatzId, false);
 
             // This value -1 marks postings created here. Executing links only those to pallet
             // data.
@@ -114,7 +114,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
             BuildPpsData.SetMdePosReferenceToRm(posRef, rm);
             BuildPpsData.SetAbweichendesErfassungsdatum(posRef.Parent, rm);
 
-            if (rmType == RueckmeldungType.Verschnitt)
+            if (rmType == RueckmeldungTypType.Verschnitt)
             {
                 var pkId = $"{rm.Artikelnummer}:{rm.AuspraegungsHandle}";
                 var artItem = RueckmeldungExt.ArtikelItem(rm, _man);
@@ -167,13 +167,13 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
         private void RefreshRueckmeldungenVerschnitt()
         {
-            foreach (var rm in _rueckmeldungen.Where(b => b.RueckmeldungTyp == (short)RueckmeldungType.Verschnitt))
+            foreach (var rm in _rueckmeldungen.Where(b => b.RueckmeldungTyp == (short)RueckmeldungTypType.Verschnitt))
             {
                 // Quantities of zero or less are skipped, which covers zero postings allowed by
                 // IsNullMengeAllowed.
                 if (rm.Menge <= 0)
                     continue;
-                var posId = PpsDataFunctions.GetBelegPositionsHandle(_man, rm.BelegHandle, rm.Artikelnummer, rm.AuspraegungsHandle, (short)PositionsType.FaMaterial);
+                var posId = PpsDataFunctions.GetBelegPositionsHandle(_man, rm.BelegHandle, rm.Artikelnummer, rm.AuspraegungsHandle, (short)RueckmeldungTypType.Material);
                 PpsRueckmeldungenHelper.SwitchRueckmeldungVerschnittToMaterialNegative(_man, rm, posId.GetValueOrDefault());
             }
         }

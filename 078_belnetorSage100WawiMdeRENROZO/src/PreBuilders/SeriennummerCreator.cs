@@ -13,6 +13,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
   using Renlarex.Core.Tools;
   using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
   using Renlarex.OfficeLine.Shared;
+  using SeriennummerData = belnetor.RENROZO.Seriennummern.SeriennummerData;
 
   public partial class SeriennummerCreator : belnetor.Sage100.Wawi.Mde.PreBuilders.SeriennummerCreator
   {
@@ -86,7 +87,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
         posRef.Parent.ArtikelItem.UserDefinedFields["USER_SeriennummerRegel"].Value = SeriennummernnummerRegel;
 
       //Nummerieren
-      var nums = SeriennummerGeneratorsFactory.GenerateSeriennummern(mdeBuilder.Mandant, posRef.Parent.ArtikelItem, actSn, 1, mdeBuilder.SeriennummernToInsertIfNotExists.Values.ToList());
+      var nums = SeriennummerGeneratorsFactory.GenerateSeriennummern(dbConnection, dbTransaction, posRef.Parent.ArtikelItem, actSn, 1, mdeBuilder.SeriennummernToInsertIfNotExists.Values.ToList());
       // The generator returns a list; an empty result aborts the posting with error 25020.
       if (!nums.Any())
         throw new OfficeLineException(25020, "Seriennummer konnte nicht erzeugt werden.");

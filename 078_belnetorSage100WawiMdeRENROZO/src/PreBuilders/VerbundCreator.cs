@@ -220,7 +220,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
             // Find returns null when no carrier has type MdePaletten, and reading .Ladungstraeger
             // would then throw.
             if (pos.Ladungstraegers.Any())
-                mdeBuilder.PalettenManager.SetLadungstraeger(zielPalette, pos.Ladungstraegers.Find(b => b.Typ == MdeBelegLadungstraegerType.MdePaletten).Ladungstraeger);
+                mdeBuilder.PalettenManager.SetLadungstraeger(zielPalette, pos.Ladungstraegers.Find(b => b.Typ == LadungstraegerTyp.Ladungstraeger).Ladungstraeger);
 
             return zielPalette;
         }

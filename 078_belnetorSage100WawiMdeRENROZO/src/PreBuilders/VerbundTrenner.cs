@@ -32,7 +32,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
             // the pallets as they are.
             PalInPalWirkung? palInInvektiv = mdeBuilder.MdeBelegart.PalInPalWirkung;
             MdeBeleg beleg = mdeBuilder.VorbereiteterBeleg;
-            Wawi.RVB.Paletten.PalettenManager palMgr = palBuilder.PalettenManager;
+            Wawi.RENROZO.Paletten.PalettenManager palMgr = palBuilder.PalettenManager;
 
             if (palMgr == null) return;
 

@@ -66,6 +66,9 @@ namespace belnetor.Shared.FromSage
         ATMENGEBASIS = Basismenge,
         Bestellmenge = Lagermenge,
         // name of the availability check (101): the need of a production order position, in the stock unit
-        Bedarfsmenge = Lagermenge
+        Bedarfsmenge = Lagermenge,
+        // names of the MDE pallets (078): production orders and reservations count in the stock unit
+        EINHEIT = Lagermenge,
+        OE = Lagermenge
     }
 }

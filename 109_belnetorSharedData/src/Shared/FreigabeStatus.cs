@@ -38,7 +38,11 @@ namespace belnetor.Shared
         None = Unbekannt,
         Angehalten = Unbeprobt,
         Geliefert = 7,
-        VorgemerktVerkauf = 8
+        VorgemerktVerkauf = 8,
+        // names of the MDE pallet release (078; one switch lists them beside Frei/Gesperrt/Sonderfreigabe): inspected,
+        // release does not apply
+        Gesichtet = Unbeprobt,
+        NichtFreigabepflichtig = Unimportant
     }
 
     /// <summary>

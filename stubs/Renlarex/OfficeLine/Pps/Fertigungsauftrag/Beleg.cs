@@ -11,7 +11,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 {
     public class Beleg
     {
-        private readonly Mandant _mandant;
+        private Mandant _mandant;
+        /// <summary>EntityExt.Attach: binds an order made without a company to it.</summary>
+        internal void Attach(Mandant mandant) { if (_mandant == null) _mandant = mandant; }
+        public string Kostenstelle { get; set; } = string.Empty;
+        public string Kostentraeger { get; set; } = string.Empty;
 
         public Beleg(Mandant mandant) { _mandant = mandant; }
         public Beleg() { }
@@ -169,6 +173,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 IstEingelastet = !ConversionHelper.IsNullValue(r["IstEingelastet"]) && r.GetDBBoolean("IstEingelastet");
                 Belegjahr = ConversionHelper.ToInt16(r["Belegjahr"]);
                 Belegnummer = ConversionHelper.ToInt32(r["Belegnummer"]);
+                Kostenstelle = ConversionHelper.ToString(r["Kostenstelle"]);
+                Kostentraeger = ConversionHelper.ToString(r["Kostentraeger"]);
                 VerursacherTyp = (Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher)ConversionHelper.ToInt16(r["VerursacherTyp"]);
                 VerursacherHandle = ConversionHelper.ToInt32(r["VerursacherID"]);
                 UserDefinedFields.Clear();

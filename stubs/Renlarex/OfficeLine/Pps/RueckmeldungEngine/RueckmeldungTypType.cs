@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Pps.RueckmeldungEngine
     {
         Arbeitsplatz = 1,
         Material = 2,
-        Artikel = 6
+        Artikel = 6,
+        // 078 books offcut feedback
+        Verschnitt = 7
     }
 }

@@ -10,6 +10,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
 {
     public static class BelegFunctions
     {
+        /// <summary>The document's number as it shows it (Beleg.BelegnummerFormatiert): Belegnummer of the sales or purchase document.</summary>
+        public static string FormatBelegNummer(Mandant man, Erfassungsart erfassungsart, int belId) =>
+            man.MainDevice.Lookup.GetString("Belegnummer", erfassungsart == Erfassungsart.Einkauf ? "KHKEKBelege" : "KHKVKBelege", "Mandant = " + man.Id + " AND BelID = " + belId);
+
         /// <summary>True when another connection holds the document's write lock (semaphore "Beleg (VK)"/"Beleg (EK)", key = BelID).</summary>
         public static bool BelegSperre(Mandant man, Erfassungsart erfassungsart, int belId)
         {

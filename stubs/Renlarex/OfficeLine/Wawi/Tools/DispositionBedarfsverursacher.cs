@@ -24,6 +24,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Artikel = None,
         // names of the availability check (101): an order of the ERP (sales), a production order
         BestellungErp = Kundenauftragposition,
-        PPSAuftrag = FertigungsauftragPosition
+        PPSAuftrag = FertigungsauftragPosition,
+        // name of 078 (an online production order without a cause)
+        Leer = None
     }
 }

@@ -13,6 +13,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // demand and stock lines (043)
         Bedarf = 85, Bestand = 86,
         // the kinds the reservation proxy (042) hands on: none, total debit, replenishment, reserve, ordered reserve
-        Nichts = 0, Abbuchung = 87, Nachschub = Fertigungsauftrag, Reserve = 88, BestellteReserve = 90
+        Nichts = 0, Abbuchung = 87, Nachschub = Fertigungsauftrag, Reserve = 88, BestellteReserve = 90,
+        // names of the MDE pallets (078): a customer's reservation; the pallet reservations an MDE document makes again for
+        // its reference document and the ones it makes itself (078 deletes both kinds, so they stay distinct)
+        Kunde = Kundenauftrag, WARESRSVOFADCH = 91, WARESRSVMDE = 92
     }
 }

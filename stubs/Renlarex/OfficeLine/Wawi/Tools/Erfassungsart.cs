@@ -84,5 +84,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         KapaVormerkung = Verkauf,
         // the order confirmation of the sales entry (128 checks holidays only for it)
         Auftragsbestaetigung = 4020,
+        // names of the MDE pallets (078): goods receipt and ordering are purchase, delivery and customer sales captures
+        Wareneingang = Einkauf,
+        Bestellen = Einkauf,
+        Lieferung = Verkauf,
+        Kunde = Verkauf,
     }
 }
