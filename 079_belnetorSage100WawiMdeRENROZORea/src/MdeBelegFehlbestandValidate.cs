@@ -40,7 +40,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.RealTimeData.Makros
 
                 List<MdeBelegAppDesignerKey> appKeys = AppDesignerHelper.GetMdeBelegKeys(recordKeyParam);
 
-                List<MdeBelegKey> keys = appKeys.ToMdeBelegKeys();
+                List<MdeBelegKey> keys = AppDesignerHelper.ToMdeBelegKeys(appKeys);
 
 
                 // SCAL-1924   Focusänderung LVW nach Fehlbestand Validierung unterdrücken.
