@@ -180,7 +180,10 @@ namespace RenlarexHost
             var type = Find(assemblies, typeof(MacroProcessBase)).OrderBy(t => string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase) ? 0 : 1).FirstOrDefault(t => string.Equals(MacroName(t), args[0], StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase))
                        ?? throw new ArgumentException("no macro " + args[0]);
             var prms = new NamedParameters();
-            prms.AddRange(Pairs(args.Skip(1)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+            // a value [a|b|…] is a list parameter (the selected rows): its items are the parameter's ValueList
+            prms.AddRange(Pairs(args.Skip(1)).Select(kv => kv.Value != null && kv.Value.StartsWith("[") && kv.Value.EndsWith("]")
+                ? new NamedParameter(kv.Key, kv.Value.Substring(1, kv.Value.Length - 2)) { ValueList = kv.Value.Substring(1, kv.Value.Length - 2).Split('|').Select(v => new NamedParameter(kv.Key, v)).ToList() }
+                : new NamedParameter(kv.Key, kv.Value)));
             var result = ((MacroProcessBase)Activator.CreateInstance(type)).Run(man, prms, out var cancel, out var msg);
             Console.WriteLine("macro " + args[0] + (cancel ? " cancelled: " + msg : " done"));
             foreach (var p in result ?? new NamedParameters()) Console.WriteLine("  " + p.Name + " = " + p.Value);

@@ -1,0 +1,146 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Mde;
+using belnetor.Sage100.Wawi.Mde.Builders;
+using belnetor.Sage100.Wawi.Mde.RENROZO.Builders;
+using RenlarexHost;
+using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
+using Xunit;
+
+namespace Mde.Tests
+{
+    /// <summary>The pallet variants of the MDE postings (078, MDE-25…27) and the MDE stock macros (079, MDE-28/29) on
+    /// data/mde-seed.sql and data/mde-pal-seed.sql: builders as 076's VerarbeitungMdeBelegeJob drives them (Initialize,
+    /// Prepare, Execute), macros through the host runner.</summary>
+    public class MdePalettenJobTests
+    {
+        private const long Wareneingang = 2612180001;
+
+        private static string NewFile()
+        {
+            var file = MdeDatabase.NewFile();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "mde-pal-seed.sql") });
+            return file;
+        }
+
+        private static T Build<T>(Mandant man, long mdeBelId) where T : MdeBuildBase, new()
+        {
+            var beleg = MdeBelegeData.Get(man.MainDevice.RealConnection, null, 1, 7, "MDE01", mdeBelId, TableMode.Standard);
+            var builder = new T();
+            builder.Initialize(man, 2026, beleg, new ApplicationStateInfo(), true);
+            builder.Prepare();
+            builder.Execute();
+            return builder;
+        }
+
+        /// <summary>The host runner on the file with 079's macros (--db file --plugin 079 macro args); its output with "rc=n".</summary>
+        private static string Macro(string file, params string[] args)
+        {
+            var old = Console.Out;
+            var sw = new StringWriter();
+            Console.SetOut(sw);
+            try
+            {
+                var plugin = typeof(belnetor.Sage100.Wawi.Mde.RENROZO.RealTimeData.Makros.MdeBelegFehlbestandBuchen).Assembly.Location;
+                sw.WriteLine("rc=" + Program.Main(new[] { "--db", file, "--plugin", plugin, "macro" }.Concat(args).ToArray()));
+            }
+            finally { Console.SetOut(old); }
+            return sw.ToString();
+        }
+
+        // MDE-25: the goods receipt posted by the pallet variant of the purchase builder stops at the licence of "mobile
+        // Datenerfassung" (the licence library refuses): no ERP document, the MDE document keeps the error and stays open.
+        [Fact]
+        public void MdeBuildAbfPaletten_StopsAtLicence()
+        {
+            using (var man = MdeDatabase.Open(NewFile()))
+            {
+                var builder = Build<MdeBuildAbfPaletten>(man, Wareneingang);
+                Assert.Contains("keine Lizenz", builder.Errors.GetDescriptionSummary());
+                Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM KHKEKBelege")));
+                Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = " + Wareneingang)));
+                Assert.Contains("mobile Datenerfassung", (string)MdeDatabase.Scalar(man, "SELECT MdeFehler FROM abaMdeBelege WHERE MdeBelID = " + Wareneingang));
+            }
+        }
+
+        // MDE-26: the pallet release of a captured document stops at the same licence; no pallet is released.
+        [Fact]
+        public void PalFreigabe_StopsAtLicence()
+        {
+            using (var man = MdeDatabase.Open(NewFile()))
+            {
+                var builder = Build<PalFreigabe>(man, Wareneingang);
+                Assert.Contains("mobile Datenerfassung", builder.Errors.GetDescriptionSummary());
+                Assert.Null(builder.PalettenManager);
+            }
+        }
+
+        // MDE-27: the pallet pre-builders run in Prepare after the licence check: on the refused stock correction (type
+        // WEK) none of them ran (the first, PalettenManagerInitializer, would have set the pallet manager).
+        [Fact]
+        public void PalettenPrebuilders_NotRunAfterRefusal()
+        {
+            using (var man = MdeDatabase.Open(NewFile()))
+            {
+                var builder = Build<MdeBuildLagerKorrekturPaletten>(man, 2612180101);
+                Assert.Contains("keine Lizenz", builder.Errors.GetDescriptionSummary());
+                Assert.Contains(builder.PreBuilders, p => p is belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders.PalettenManagerInitializer);
+                Assert.Null(builder.PalettenManager);
+            }
+        }
+
+        // MDE-28: place 11 holds none of the received articles, so the check finds a shortage; booking the shortage makes
+        // one stock job with a receipt (ZM) per article and place, after which the same check passes.
+        [Fact]
+        public void Fehlbestand_ValidateBookValidate()
+        {
+            var file = NewFile();
+            var check = Macro(file, "MdeBelegFehlbestandValidate", "$Me($IndexSelected).RecordKey=[7:MDE01:2612180001]");
+            Assert.Contains("_ValidLagerbestand = 0", check);
+
+            var book = Macro(file, "MdeBelegFehlbestandBuchen", "RecordKey=[1:A-100:0:11::|1:A-200:0:11::]");
+            Assert.Contains("macro MdeBelegFehlbestandBuchen done", book);
+            Assert.Contains("_LagerJobID = 1", book);
+            using (var man = MdeDatabase.Open(file))
+            {
+                Assert.Equal(2L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungen WHERE Job = 1 AND Bewegungsart = 'ZM' AND ZielLPKennung = 11")));
+                Assert.Equal(5m, Convert.ToDecimal(MdeDatabase.Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 11 AND Artikelnummer = 'A-100'")));
+            }
+
+            Assert.DoesNotContain("_ValidLagerbestand", Macro(file, "MdeBelegFehlbestandValidate", "$Me($IndexSelected).RecordKey=[7:MDE01:2612180001]"));
+        }
+
+        // MDE-28 (rule): rows already booked are skipped, so booking the same shortage again makes no second stock job.
+        [Fact]
+        public void FehlbestandBuchen_BookedRowsNotBookedAgain()
+        {
+            var file = NewFile();
+            Macro(file, "MdeBelegFehlbestandValidate", "$Me($IndexSelected).RecordKey=[7:MDE01:2612180001]");
+            Macro(file, "MdeBelegFehlbestandBuchen", "RecordKey=[1:A-100:0:11::]");
+            var again = Macro(file, "MdeBelegFehlbestandBuchen", "RecordKey=[1:A-100:0:11::]");
+            Assert.Contains("_LagerJobID = 0", again);
+            using (var man = MdeDatabase.Open(file))
+                Assert.Equal(1L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungenJobs")));
+        }
+
+        // MDE-28 (error path): a check without the selected document's key cancels with the parameter's name.
+        [Fact]
+        public void FehlbestandValidate_WithoutKey_Cancels()
+        {
+            Assert.Contains("cancelled: ", Macro(NewFile(), "MdeBelegFehlbestandValidate", "Other=1"));
+        }
+
+        // MDE-29: changing the actual stock of count position 1 is refused while a shipping unit was counted on it;
+        // position 2 (no unit) and a call without position are allowed.
+        [Fact]
+        public void InventurIstbestandValidate_RefusedWhileShippingUnitCounted()
+        {
+            var file = NewFile();
+            Assert.Contains("cancelled: Achtung! Es existieren Versandeinheiten", Macro(file, "MdeInventurIstbestandValidate", "_ZaehllisteID=3", "_Position=1"));
+            Assert.Contains("macro MdeInventurIstbestandValidate done", Macro(file, "MdeInventurIstbestandValidate", "_ZaehllisteID=3", "_Position=2"));
+            Assert.Contains("macro MdeInventurIstbestandValidate done", Macro(file, "MdeInventurIstbestandValidate", "_ZaehllisteID=3"));
+        }
+    }
+}
