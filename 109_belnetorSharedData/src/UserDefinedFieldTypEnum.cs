@@ -53,6 +53,16 @@ namespace belnetor.Shared.Data
         Ja_Nein = Boolean,
         Ganzzahl_klein = Integer,
         Ganzzahl_lang = LongInteger,
-        Time = 9
+        Time = 9,
+        // names of the analysis data services (089): pick lists and object attributes hold an integer key and share one
+        // case, so they stay distinct; the dynamic field collection of a characteristic without id is a type of its own
+        Default = None,
+        Logisch = Boolean,
+        TextEingabe = Text,
+        UF_Feldtyp_Datum = Date,
+        UF_Feldtyp_FP = Numeric,
+        PickList = Integer,
+        ObjectAttribute = LongInteger,
+        DynamischeFelderkollektion = 10
     }
 }

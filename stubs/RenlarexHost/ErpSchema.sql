@@ -3322,3 +3322,11 @@ ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NU
 GO
 ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
 GO
+
+-- 089 (batch analyses): the AppDesigner's data classes (search classes) that DataClassLogic checks a value against:
+-- the query of each (parameters @Mandant, @Value1, @Value2; first column the key, second the matchcode)
+CREATE TABLE USysDataClasses (
+    Name varchar(255) NOT NULL PRIMARY KEY,
+    SqlText varchar(max) NULL
+)
+GO

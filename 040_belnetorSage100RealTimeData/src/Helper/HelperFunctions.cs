@@ -203,7 +203,7 @@ namespace belnetor.Sage100.RealTimeData.Helper
         /// Null or empty gives "". Otherwise a comma-joined list without duplicates in first-seen
         /// order.
         /// </summary>
-        public static string CreateSeparetedString(IList<string> intFieldlist)
+        public static string CreateSeparetedString(this IList<string> intFieldlist)
         {
             if (intFieldlist == null) return string.Empty;
             if (intFieldlist.Count == 0) return string.Empty;

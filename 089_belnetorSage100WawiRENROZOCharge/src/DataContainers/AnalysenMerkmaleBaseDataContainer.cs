@@ -11,6 +11,7 @@ using belnetor.RENROZO.Chargen;
 
 using belnetor.Sage100.RealTimeData.Helper;
 using belnetor.Shared.Data;
+using UserDefinedField = belnetor.Shared.Data.UserDefinedField;
 using TS = Renlarex.Core.Tools.StringExtensions;
 using TData = Renlarex.Shared.RealTimeData.Common.Utilities;
 using belnetor.Sage100.Integration.Logging;
@@ -24,6 +25,17 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 	/// </summary>
 	public abstract class AnalysenMerkmaleBaseDataContainer : DataContainer
 	{
+		// the characteristic's fields that the FA and resource position containers fill by name
+		public object MerkmalType => this[nameof(MerkmalType)];
+		public object MerkmalBezeichnung => this[nameof(MerkmalBezeichnung)];
+		public object MerkmalGruppe => this[nameof(MerkmalGruppe)];
+		public object MerkmalNks => this[nameof(MerkmalNks)];
+		public object MerkmalNullable => this[nameof(MerkmalNullable)];
+		public object MerkmalComboboxMode => this[nameof(MerkmalComboboxMode)];
+		public object MerkmalComboboxSource => this[nameof(MerkmalComboboxSource)];
+		public object MerkmalMitProbenPalette => this[nameof(MerkmalMitProbenPalette)];
+		public object MerkmalMitProbenQuelle => this[nameof(MerkmalMitProbenQuelle)];
+
 		protected AnalysenMerkmaleBaseDataContainer()
 		{
 			Analysenmerkmal = new DataContainerSet<AnalysenMerkmaleDataContainer>();
@@ -162,37 +174,37 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 				// The extra _Cbo fields are written only when the linked definition has both a
 				// type and a combo box mode above None. Cbo1 selects the _Cbo1 names, and every
 				// other mode selects _Cbo2.
-				if (bo.AnalysenMerkmal != null && bo.AnalysenMerkmal.Type.HasValue && bo.AnalysenMerkmal.ComboBoxMode.HasValue && (short)bo.AnalysenMerkmal.ComboBoxMode.Value > (short)ChargenAnalysenEnum.AnalysenComboboxModes.None)
+				if (bo.AnalysenMerkmal != null && bo.AnalysenMerkmal.Type.HasValue && bo.AnalysenMerkmal.ComboBoxMode.HasValue && (short)bo.AnalysenMerkmal.ComboBoxMode.Value > (short)ChargenAnalysenEnum.AnalysenComboboxModes.AnalysenComboboxModeOff)
 				{
 					switch (bo.AnalysenMerkmal.Type.Value)
 					{
 						case UserDefinedFieldTypEnum.DateTime:
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertDate_Cbo1" : "IstwertDate_Cbo2", bo.IstwertDate);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertDate_Cbo1" : "SollwertDate_Cbo2", bo.SollwertDate);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinDate_Cbo1" : "ToleranzAbsolutMinDate_Cbo2", bo.ToleranzAbsolutMinDate);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxDate_Cbo1" : "ToleranzAbsolutMaxDate_Cbo2", bo.ToleranzAbsolutMaxDate);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertDate_Cbo1" : "IstwertDate_Cbo2", bo.IstwertDate);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertDate_Cbo1" : "SollwertDate_Cbo2", bo.SollwertDate);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinDate_Cbo1" : "ToleranzAbsolutMinDate_Cbo2", bo.ToleranzAbsolutMinDate);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxDate_Cbo1" : "ToleranzAbsolutMaxDate_Cbo2", bo.ToleranzAbsolutMaxDate);
 							break;
 						case UserDefinedFieldTypEnum.Text:
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertText_Cbo1" : "IstwertText_Cbo2", bo.IstwertText);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertText_Cbo1" : "SollwertText_Cbo2", bo.SollwertText);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinText_Cbo1" : "ToleranzAbsolutMinText_Cbo2", bo.ToleranzAbsolutMinText);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxText_Cbo1" : "ToleranzAbsolutMaxText_Cbo2", bo.ToleranzAbsolutMaxText);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertText_Cbo1" : "IstwertText_Cbo2", bo.IstwertText);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertText_Cbo1" : "SollwertText_Cbo2", bo.SollwertText);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinText_Cbo1" : "ToleranzAbsolutMinText_Cbo2", bo.ToleranzAbsolutMinText);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxText_Cbo1" : "ToleranzAbsolutMaxText_Cbo2", bo.ToleranzAbsolutMaxText);
 							break;
 						// Boolean characteristics keep their values in the numeric properties, so
 						// the NumBool combo fields are filled from the decimals.
 						case UserDefinedFieldTypEnum.Boolean:
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertNumBool_Cbo1" : "IstwertNumBool_Cbo2", bo.IstwertNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertNumBool_Cbo1" : "SollwertNumBool_Cbo2", bo.SollwertNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinNumBool_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", bo.ToleranzAbsolutMinNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxNumBool_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", bo.ToleranzAbsolutMaxNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertNumBool_Cbo1" : "IstwertNumBool_Cbo2", bo.IstwertNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertNumBool_Cbo1" : "SollwertNumBool_Cbo2", bo.SollwertNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinNumBool_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", bo.ToleranzAbsolutMinNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxNumBool_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", bo.ToleranzAbsolutMaxNum);
 							break;
 						// Every type other than date, text and boolean, including an unknown one,
 						// is treated as numeric.
 						default:
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertNum_Cbo1" : "IstwertNum_Cbo2", bo.IstwertNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertNum_Cbo1" : "SollwertNum_Cbo2", bo.SollwertNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinNum_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", bo.ToleranzAbsolutMinNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxNum_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", bo.ToleranzAbsolutMaxNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertNum_Cbo1" : "IstwertNum_Cbo2", bo.IstwertNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertNum_Cbo1" : "SollwertNum_Cbo2", bo.SollwertNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinNum_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", bo.ToleranzAbsolutMinNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxNum_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", bo.ToleranzAbsolutMaxNum);
 							break;
 					}
 				}
@@ -383,7 +395,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 				FillFromDataContainerChildren(man, bo);
 
 				// Zusätzliche Properties
-				if (bo.AnalysenMerkmal != null && bo.AnalysenMerkmal.Type.HasValue && bo.AnalysenMerkmal.ComboBoxMode.HasValue && (short)bo.AnalysenMerkmal.ComboBoxMode.Value > (short)ChargenAnalysenEnum.AnalysenComboboxModes.None)
+				if (bo.AnalysenMerkmal != null && bo.AnalysenMerkmal.Type.HasValue && bo.AnalysenMerkmal.ComboBoxMode.HasValue && (short)bo.AnalysenMerkmal.ComboBoxMode.Value > (short)ChargenAnalysenEnum.AnalysenComboboxModes.AnalysenComboboxModeOff)
 				{
 					object obj;
 					switch (bo.AnalysenMerkmal.Type.Value)
@@ -391,33 +403,33 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 						case UserDefinedFieldTypEnum.DateTime:
 							// A combo field that is absent leaves the value read from the plain
 							// field above. A field that is present but null clears it.
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertDate_Cbo1" : "IstwertDate_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertDate_Cbo1" : "IstwertDate_Cbo2", out obj))
 								bo.IstwertDate = obj == null ? null : (DateTime?)ConversionHelper.ToDateTime(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertDate_Cbo1" : "SollwertDate_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertDate_Cbo1" : "SollwertDate_Cbo2", out obj))
 								bo.SollwertDate = obj == null ? null : (DateTime?)ConversionHelper.ToDateTime(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinDate_Cbo1" : "ToleranzAbsolutMinDate_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinDate_Cbo1" : "ToleranzAbsolutMinDate_Cbo2", out obj))
 								bo.ToleranzAbsolutMinDate = obj == null ? null : (DateTime?)ConversionHelper.ToDateTime(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxDate_Cbo1" : "ToleranzAbsolutMaxDate_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxDate_Cbo1" : "ToleranzAbsolutMaxDate_Cbo2", out obj))
 								bo.ToleranzAbsolutMaxDate = obj == null ? null : (DateTime?)ConversionHelper.ToDateTime(obj);
 							break;
 						case UserDefinedFieldTypEnum.Text:
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertText_Cbo1" : "IstwertText_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertText_Cbo1" : "IstwertText_Cbo2", out obj))
 								bo.IstwertText = obj == null ? null : ConversionHelper.ToString(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertText_Cbo1" : "SollwertText_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertText_Cbo1" : "SollwertText_Cbo2", out obj))
 								bo.SollwertText = obj == null ? null : ConversionHelper.ToString(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinText_Cbo1" : "ToleranzAbsolutMinText_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinText_Cbo1" : "ToleranzAbsolutMinText_Cbo2", out obj))
 								bo.ToleranzAbsolutMinText = obj == null ? null : ConversionHelper.ToString(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxText_Cbo1" : "ToleranzAbsolutMaxText_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxText_Cbo1" : "ToleranzAbsolutMaxText_Cbo2", out obj))
 								bo.ToleranzAbsolutMaxText = obj == null ? null : ConversionHelper.ToString(obj);
 							break;
 						default:
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "IstwertNum_Cbo1" : "IstwertNum_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertNum_Cbo1" : "IstwertNum_Cbo2", out obj))
 								bo.IstwertNum = obj == null ? null : (decimal?)ConversionHelper.ToDecimal(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "SollwertNum_Cbo1" : "SollwertNum_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertNum_Cbo1" : "SollwertNum_Cbo2", out obj))
 								bo.SollwertNum = obj == null ? null : (decimal?)ConversionHelper.ToDecimal(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMinNum_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinNum_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", out obj))
 								bo.ToleranzAbsolutMinNum = obj == null ? null : (decimal?)ConversionHelper.ToDecimal(obj);
-							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Cbo1 ? "ToleranzAbsolutMaxNum_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", out obj))
+							if (this.TryGetValue(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxNum_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", out obj))
 								bo.ToleranzAbsolutMaxNum = obj == null ? null : (decimal?)ConversionHelper.ToDecimal(obj);
 							break;
 					}

@@ -94,14 +94,14 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                     switch (bo.AnalysenMerkmal.Type.Value)
                     {
                         case Shared.Data.UserDefinedFieldTypEnum.DateTime:
-                            Fill((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.ComboBox ? "WertDate_Cbo1" : "WertDate_Cbo2"), bo.WertDate);
+                            Fill((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "WertDate_Cbo1" : "WertDate_Cbo2"), bo.WertDate);
                             break;
                         case Shared.Data.UserDefinedFieldTypEnum.String:
-                            Fill((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.ComboBox ? "WertText_Cbo1" : "WertText_Cbo2"), bo.WertText);
+                            Fill((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "WertText_Cbo1" : "WertText_Cbo2"), bo.WertText);
                             break;
                         // Every type other than date and text is treated as numeric.
                         default:
-                            Fill((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.ComboBox ? "WertNum_Cbo1" : "WertNum_Cbo2"), bo.WertNum);
+                            Fill((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "WertNum_Cbo1" : "WertNum_Cbo2"), bo.WertNum);
                             break;
                     }
                 }
@@ -175,7 +175,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                     switch (bo.AnalysenMerkmal.Type.Value)
                     {
                         case Shared.Data.UserDefinedFieldTypEnum.DateTime:
-                            if (TryGetValue((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.ComboBox
+                            if (TryGetValue((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom
                                     ? "WertDate_Cbo1"
                                     : "WertDate_Cbo2"), out val))
                             {
@@ -185,7 +185,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 
                             break;
                         case Shared.Data.UserDefinedFieldTypEnum.String:
-                            if (TryGetValue((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.ComboBox
+                            if (TryGetValue((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom
                                     ? "WertText_Cbo1"
                                     : "WertText_Cbo2"), out val))
                             {
@@ -193,7 +193,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                             }
                             break;
                         default:
-                            if (TryGetValue((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.ComboBox
+                            if (TryGetValue((bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom
                                     ? "WertNum_Cbo1"
                                     : "WertNum_Cbo2"), out val))
                             {

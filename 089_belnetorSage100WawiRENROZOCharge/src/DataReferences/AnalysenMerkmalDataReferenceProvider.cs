@@ -49,11 +49,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataReferences
                             switch (merkmal.ComboBoxMode.Value)
                             {
                                 // Normal mode lists no groups.
-                                case AnalysenComboboxModes.Normal:
+                                case AnalysenComboboxModes.AnalysenComboboxModeOff:
                                     break;
                                 // Each group string becomes one String parameter named "Gruppe",
                                 // in the order the helper returns them.
-                                case AnalysenComboboxModes.Nachbereich:
+                                case AnalysenComboboxModes.Custom:
                                     var gruppenListe = ErfassungsHelper.GetAnalysenMerkmaleDataReference(Mandant, merkmal, separator);
                                     foreach (var gruppe in gruppenListe)
                                     {
@@ -62,8 +62,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataReferences
                                     }
                                     break;
                                 // These two modes share the same group lookup as Nachbereich.
-                                case AnalysenComboboxModes.Gruppenbildung:
-                                case AnalysenComboboxModes.NachbBereichNachKategorie:
+                                case AnalysenComboboxModes.Gruppenkennzeichen_Lieferant:
+                                case AnalysenComboboxModes.Gruppenkennzeichen_Kunde:
                                     gruppenListe = ErfassungsHelper.GetAnalysenMerkmaleDataReference(Mandant, merkmal, separator);
                                     foreach (var gruppe in gruppenListe)
                                     {

@@ -99,7 +99,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
             // Initialize connections and transactions
             try
             {
-                using (var helper = new Helper.ErfassungsManager(this.Mandant, this.Context))
+                using (var helper = new ErfassungsManager(this.Mandant, this.Context))
                 {
                     int merkmalId = ConversionHelper.ToInt32(keys[0]);
 
@@ -158,7 +158,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
         /// <returns></returns>
         public override DataActionResult<DataContainer> Update(DataActionRequest<DataContainer> request)
         {
-            using (var helper = new Helper.ErfassungsManager(this.Mandant, this.Context))
+            using (var helper = new ErfassungsManager(this.Mandant, this.Context))
             {
                 // The info list is cleared before saving so that the notice added to the result
                 // below holds only messages from this call.
@@ -264,7 +264,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
             try
             {
                 DataContainer result;
-                using (var manager = new Helper.ErfassungsManager(this.Mandant, this.Context))
+                using (var manager = new ErfassungsManager(this.Mandant, this.Context))
                 {
                     // Which action runs is decided inside the helper from the request;
                     // resultMessage is filled by reference and passed on to BuildResultMessages.

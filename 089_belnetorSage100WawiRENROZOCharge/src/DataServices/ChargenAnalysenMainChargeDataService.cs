@@ -15,6 +15,8 @@ using Renlarex.Shared.SData.Syndication;
 using Renlarex.Shared.SData;
 
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
+using Renlarex.OfficeLine.Shared;
+using DataServiceHelper = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.DataServiceHelper;
 
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices

@@ -1223,7 +1223,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
               // and the characteristic never share row identities or selection and dirty flags.
               string[] excludeKeys = { "$uuid", "IsDeleted",
                                      "IsDirty", "IsSelected", "IsTemporarySaved" };
-              DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
+              belnetor.Sage100.RealTimeData.Helper.DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
               cloneDeepNew.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
               merkmaleItemOld.Bewertungen.Add(cloneDeepNew);
             });
@@ -1250,7 +1250,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
             ArtikelAnalysenMerkmaleBewertungItem cloneDeepNew = p.Clone();
             string[] excludeKeys = { "$uuid", "IsDeleted",
                                      "IsDirty", "IsSelected", "IsTemporarySaved" };
-            DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
+            belnetor.Sage100.RealTimeData.Helper.DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
             cloneDeepNew.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
             boMainArtikelItem.SelectedMerkmalBewertungen.Add(cloneDeepNew);
           });
@@ -1320,7 +1320,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
               ArtikelAnalysenMerkmaleWiederholungItem cloneDeepNew = p.Clone();
               string[] excludeKeys = { "$uuid", "IsDeleted",
                                      "IsDirty", "IsSelected", "IsTemporarySaved" };
-              DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
+              belnetor.Sage100.RealTimeData.Helper.DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
               cloneDeepNew.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
               merkmaleItemOld.Wiederholungen.Add(cloneDeepNew);
             });
@@ -1345,7 +1345,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
             ArtikelAnalysenMerkmaleWiederholungItem cloneDeepNew = p.Clone();
             string[] excludeKeys = { "$uuid", "IsDeleted",
                                      "IsDirty", "IsSelected", "IsTemporarySaved" };
-            DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
+            belnetor.Sage100.RealTimeData.Helper.DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
             cloneDeepNew.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
             boMainArtikelItem.SelectedMerkmalWiederholungen.Add(cloneDeepNew);
           });
@@ -1379,7 +1379,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
         ArtikelAnalysenMerkmaleBewertungItem cloneDeepNew = p.Clone();
         string[] excludeKeys = { "$uuid", "IsDeleted",
                                     "IsDirty", "IsSelected", "IsTemporarySaved" };
-        DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
+        belnetor.Sage100.RealTimeData.Helper.DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
         cloneDeepNew.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
 
         merkmaleItem.Bewertungen.Add(cloneDeepNew);
@@ -1407,7 +1407,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
         ArtikelAnalysenMerkmaleWiederholungItem cloneDeepNew = p.Clone();
         string[] excludeKeys = { "$uuid", "IsDeleted",
                                     "IsDirty", "IsSelected", "IsTemporarySaved" };
-        DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
+        belnetor.Sage100.RealTimeData.Helper.DataServiceHelper.CopyDataServiceTags(p.Bag, cloneDeepNew.Bag, excludeKeys);
         cloneDeepNew.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
 
         merkmaleItem.Wiederholungen.Add(cloneDeepNew);

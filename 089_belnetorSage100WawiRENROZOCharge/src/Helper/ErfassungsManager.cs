@@ -15,6 +15,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using AnalyseMerkmalData = belnetor.RENROZO.Chargen.AnalyseMerkmalData;
 using ChargeAnalyseData = belnetor.RENROZO.Chargen.ChargeAnalyseData;
 using ReflectionHelper = belnetor.Shared.Tools.ReflectionHelper;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 {

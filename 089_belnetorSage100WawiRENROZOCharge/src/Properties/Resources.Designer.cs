@@ -64,5 +64,41 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Properties {
                 return ResourceManager.GetString("ErrAnalysenmerkmalMitMerkmalID_X0_NichtVorhanden", resourceCulture);
             }
         }
+            
+        /// <summary>
+        ///   Sucht eine lokalisierte Zeichenfolge, die Analysenmerkmale kopieren ähnelt.
+        /// </summary>
+        internal static string Action_AnalysenmerkmaleKopieren {
+            get {
+                return ResourceManager.GetString("Action_AnalysenmerkmaleKopieren", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Sucht eine lokalisierte Zeichenfolge, die Analysenmerkmale vererben ähnelt.
+        /// </summary>
+        internal static string Action_AnalysenmerkmaleVererben {
+            get {
+                return ResourceManager.GetString("Action_AnalysenmerkmaleVererben", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Sucht eine lokalisierte Zeichenfolge, die Analysenmerkmal zuweisen ähnelt.
+        /// </summary>
+        internal static string Action_AnalysenmerkmalZuweisen {
+            get {
+                return ResourceManager.GetString("Action_AnalysenmerkmalZuweisen", resourceCulture);
+            }
+        }
+        
+        /// <summary>
+        ///   Sucht eine lokalisierte Zeichenfolge, die Analysen-Wiederholung einfügen ähnelt.
+        /// </summary>
+        internal static string Action_AnalysenWiederholung {
+            get {
+                return ResourceManager.GetString("Action_AnalysenWiederholung", resourceCulture);
+            }
+        }
     }
 }

@@ -82,6 +82,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public bool Remove(string name) => RemoveAll(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase)) > 0;
         public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
         public NamedParameter FromName(string name) => TryGetItem(name);
+        // the form of the batch analyses (089): the parameter of that name, an error when there is none
+        public NamedParameter GetItemEx(string name) => TryGetItem(name) ?? throw new System.ArgumentException("Parameter '" + name + "' nicht vorhanden.");
 
         /// <summary>A data container handed back to the AppDesigner (083's proposals): one parameter named by the container's
         /// type, its own properties as text (Name=Value;…).</summary>

@@ -264,7 +264,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.Representatio
                 // other than Combobox1 is treated as Combobox2.
                 if (item.AnalysenMerkmal.ComboBoxMode.HasValue && item.AnalysenMerkmal.ComboBoxMode.Value > 0)
                 {
-                    if (item.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Combobox1)
+                    if (item.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom)
                     {
                         combo1 = true;
                     }

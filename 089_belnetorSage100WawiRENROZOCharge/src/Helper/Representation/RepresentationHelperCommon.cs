@@ -263,7 +263,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.Representatio
             {
                 // KatalogMin leaves only the _Cbo1 fields of the matching type visible. It lists
                 // the plain fields and the _Cbo2 fields.
-                if (item.AnalysenMerkmal.ComboBoxMode.Value == AnalysenComboboxModes.KatalogMin)
+                if (item.AnalysenMerkmal.ComboBoxMode.Value == AnalysenComboboxModes.Custom)
                 {
                     if (kNum)
                     {

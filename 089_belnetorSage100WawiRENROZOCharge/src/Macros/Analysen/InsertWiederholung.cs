@@ -10,6 +10,8 @@ using Renlarex.Shared.RealTimeData.Common.Enumerations;
 
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
+using MacroProcess = Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
+using belnetor.RENROZO.Chargen;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Analysen
 {
@@ -77,7 +79,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Analysen
           ApplicationStateInfo errorsTmp = new ApplicationStateInfo();
           msgs.Errors.ForEach(p => errorsTmp.Add(p));
 
-          string strAktion = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenWiederholung;
+          string strAktion = Properties.Resources.Action_AnalysenWiederholung;
           string strMsg = $"{strAktion}: " + errorsTmp.GetDescriptionSummary();
           errorsTmp.Clear();
 
@@ -90,7 +92,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Analysen
         }
         else if (msgs.Any())
         {
-          string strAktion = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenWiederholung;
+          string strAktion = Properties.Resources.Action_AnalysenWiederholung;
           string strMsg = $"{strAktion}: " + msgs.GetDescriptionSummary();
 
           belnetor.Sage100.Integration.Logging.TraceLog.LogWarning(strMsg);

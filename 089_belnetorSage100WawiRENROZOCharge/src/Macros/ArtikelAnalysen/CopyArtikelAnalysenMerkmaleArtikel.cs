@@ -8,6 +8,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 using System;
 using System.Linq;
+using Renlarex.Core.Data;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.ArtikelAnalysen
 {
@@ -142,7 +143,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.ArtikelAnalys
 					// do not appear in the cancel message.
 					asi.Errors.ForEach(p => errorsTmp.Add(p));
 
-					string ActionCaption = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenmerkmaleKopieren;
+					string ActionCaption = Properties.Resources.Action_AnalysenmerkmaleKopieren;
 					string asiSummary = $"{ActionCaption}: {errorsTmp.GetDescriptionSummary()}";
 					errorsTmp.Clear();
 					TraceLog.LogError(asiSummary);
@@ -153,7 +154,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.ArtikelAnalys
 				}
 				else if (asi.Any())
 				{
-					string ActionCaption = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenmerkmaleKopieren;
+					string ActionCaption = Properties.Resources.Action_AnalysenmerkmaleKopieren;
 					string asiSummary = $"{ActionCaption}: {asi.GetDescriptionSummary()}";
 					TraceLog.LogWarning(asiSummary);
 

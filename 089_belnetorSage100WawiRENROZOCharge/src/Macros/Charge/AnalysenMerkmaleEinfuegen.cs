@@ -9,6 +9,8 @@ using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Shared.RealTimeData.Common.Enumerations;
 using System;
 using System.Linq;
+using belnetor.RENROZO.Chargen;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Helper;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Charge
 {
@@ -72,11 +74,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Charge
           string str = Resources.Action_AnalysenmerkmaleKopieren + ": " + applicationStateInfo.GetDescriptionSummary();
           TraceLog.LogWarning(str);
           NamedParameter message = new NamedParameter("_Warnungen", str);
-          ((DataContainerSet<NamedParameter>) namedParameters1).Add(message);
+          namedParameters1.Add(message);
         }
         // The count is returned only on success, after any warnings.
         NamedParameter namedParameter = new NamedParameter("_AnzahlKopiert", num2.ToString(), DataTypeSimple.Integer);
-        ((DataContainerSet<NamedParameter>) namedParameters1).Add(namedParameter);
+        namedParameters1.Add(namedParameter);
         return namedParameters1;
       }
       catch (Exception ex)

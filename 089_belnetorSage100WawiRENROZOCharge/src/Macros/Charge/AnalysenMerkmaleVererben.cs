@@ -58,7 +58,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Charge
           string str = Resources.Action_AnalysenmerkmaleVererben + ": " + applicationStateInfo.GetDescriptionSummary();
           TraceLog.LogWarning(str);
           NamedParameter message = new NamedParameter("_Warnungen", str);
-          ((DataContainerSet<NamedParameter>) namedParameters1).Add(message);
+          namedParameters1.Add(message);
         }
         return namedParameters1;
       }

@@ -4,6 +4,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
 using System;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Helper;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Charge
 {

@@ -10,6 +10,8 @@ using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Core.Data;
 
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities;
+using Renlarex.Shared.RealTimeData.Common.Enumerations;
+using MacroProcess = Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
 {
@@ -91,7 +93,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
           ApplicationStateInfo errorsTmp = new ApplicationStateInfo();
           msgs.Errors.ForEach(p => errorsTmp.Add(p));
 
-          string strAktion = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenmerkmalZuweisen;
+          string strAktion = Properties.Resources.Action_AnalysenmerkmalZuweisen;
           string strMsg = $"{strAktion}: " + errorsTmp.GetDescriptionSummary();
           errorsTmp.Clear();
 
@@ -103,7 +105,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
         }
         else if (msgs.Any())
         {
-          string strAktion = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenmerkmalZuweisen;
+          string strAktion = Properties.Resources.Action_AnalysenmerkmalZuweisen;
           string strMsg = $"{strAktion}: " + msgs.GetDescriptionSummary();
 
           belnetor.Sage100.Integration.Logging.TraceLog.LogWarning(strMsg);

@@ -10,6 +10,8 @@ using Renlarex.Core.Data;
 
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper;
+using Renlarex.Shared.RealTimeData.Common.Enumerations;
+using MacroProcess = Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 
 namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
 {
@@ -79,7 +81,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
           ApplicationStateInfo errorsTmp = new ApplicationStateInfo();
           msgs.Errors.ForEach(p => errorsTmp.Add(p));
 
-          string strAktion = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenmerkmaleKopieren;
+          string strAktion = Properties.Resources.Action_AnalysenmerkmaleKopieren;
           string strMsg = $"{strAktion}: " + errorsTmp.GetDescriptionSummary();
           errorsTmp.Clear();
 
@@ -92,7 +94,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
         }
         else if (msgs.Any())
         {
-          string strAktion = belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Properties.Resources.Action_AnalysenmerkmaleKopieren;
+          string strAktion = Properties.Resources.Action_AnalysenmerkmaleKopieren;
           string strMsg = $"{strAktion}: " + msgs.GetDescriptionSummary();
 
           belnetor.Sage100.Integration.Logging.TraceLog.LogWarning(strMsg);

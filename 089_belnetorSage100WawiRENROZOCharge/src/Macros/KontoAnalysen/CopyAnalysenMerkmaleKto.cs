@@ -59,7 +59,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
         // The count is added before the error check, so a cancelled run still returns
         // _AnzahlKopiert as 0.
         NamedParameter namedParameter = new NamedParameter("_AnzahlKopiert", num.ToString(), DataTypeSimple.Integer);
-        ((DataContainerSet<NamedParameter>) namedParameters1).Add(namedParameter);
+        namedParameters1.Add(namedParameter);
         if (applicationStateInfo.NumberOfErrors > 0)
         {
           // The errors are copied into a separate ApplicationStateInfo, so the summary covers
@@ -80,7 +80,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen
           string str = Resources.Action_AnalysenmerkmaleKopieren + ": " + applicationStateInfo.GetDescriptionSummary();
           TraceLog.LogWarning(str);
           NamedParameter message = new NamedParameter("_Warnungen", str);
-          ((DataContainerSet<NamedParameter>) namedParameters1).Add(message);
+          namedParameters1.Add(message);
         }
         return namedParameters1;
       }

@@ -7,7 +7,7 @@ namespace Renlarex.Core.Data
     public class DataActionResult
     {
         public DataActionResultStatus Status { get; set; }
-        public List<DataActionResultMessage> Messages { get; set; } = new List<DataActionResultMessage>();
+        public DataActionResultMessages Messages { get; set; } = new DataActionResultMessages();
 
         public static DataActionResult<T> Succeeded<T>(T data) => new DataActionResult<T> { Status = DataActionResultStatus.Ok, Data = data };
 
@@ -18,6 +18,9 @@ namespace Renlarex.Core.Data
 
         /// <summary>The record was not found (063).</summary>
         public static DataActionResult<T> NotFound<T>() => DataActionResult<T>.NotFound();
+
+        // the form of the batch analyses (089): message and exception
+        public static DataActionResult<T> ServerError<T>(string message, System.Exception ex) => DataActionResult<T>.ServerError(message, ex);
 
         public static DataActionResult<T> ServerError<T>(System.Exception ex)
         {
@@ -30,6 +33,9 @@ namespace Renlarex.Core.Data
     public class DataActionResult<T> : DataActionResult
     {
         public T Data { get; set; }
+
+        // the form of the batch analyses (089): DataActionResult<DataContainer>.Succeeded(container)
+        public static DataActionResult<T> Succeeded(T data) => new DataActionResult<T> { Status = DataActionResultStatus.Ok, Data = data };
 
         /// <summary>The record was not found (069).</summary>
         public static DataActionResult<T> NotFound()

@@ -17,6 +17,8 @@ namespace Renlarex.Core.Data
         Error = 2,
         // names of the conditions' RealTimeData (069) and the RENROZO macros (098)
         Information = Info,
-        Informational = Info
+        Informational = Info,
+        // name of the batch analyses (089): an error that left the operation undone
+        OperationNotCompletedError = Error
     }
 }

@@ -10,6 +10,8 @@ namespace Renlarex.Core.Data
         OkWarning = 3,
         // names of the RENROZO macros (098)
         Success = Ok,
-        Failure = Error
+        Failure = Error,
+        // name of the batch analyses (089)
+        OK = Ok
     }
 }

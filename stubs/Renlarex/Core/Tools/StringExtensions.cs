@@ -23,6 +23,9 @@ namespace Renlarex.Core.Tools
             return value.Length <= length ? value : value.Substring(0, Math.Max(0, length));
         }
 
+        /// <summary>Null for a null, empty or blank text, else the text (089).</summary>
+        public static string AsNullIfEmptyOrWhiteSpace(this string value) => string.IsNullOrWhiteSpace(value) ? null : value;
+
         public static string Base64Encode(this string value) => Convert.ToBase64String(Encoding.UTF8.GetBytes(value));
 
         public static string Base64Decode(this string value) => Encoding.UTF8.GetString(Convert.FromBase64String(value));

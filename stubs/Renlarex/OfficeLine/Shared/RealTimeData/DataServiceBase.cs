@@ -55,7 +55,7 @@ namespace Renlarex.OfficeLine.Shared.RealTimeData
         /// <summary>Adds the message an Execute hands back (069, 087) to the answer's messages: an error when
         /// <paramref name="asError"/>, else a note; the status becomes Error / OkWarning. Nothing when the text is empty.</summary>
         protected void BuildResultMessages(DataContainer data, bool asError, bool asInfo, string text,
-            ref DataActionResultStatus status, ref System.Collections.Generic.List<DataActionResultMessage> messages)
+            ref DataActionResultStatus status, ref DataActionResultMessages messages)
         {
             if (string.IsNullOrEmpty(text) || !(asError || asInfo)) return;
             messages.Add(new DataActionResultMessage { Severity = asError ? DataActionResultMessageSeverity.Error : DataActionResultMessageSeverity.Info, Message = text });

@@ -8,6 +8,8 @@ namespace Renlarex.Shared.RealTimeData.Common.Enumerations
         Never = 2,
         Disabled = 3,
         Visible = Always,
-        Hidden = Never
+        Hidden = Never,
+        // name of the batch analyses (089)
+        TotallyHidden = Never
     }
 }

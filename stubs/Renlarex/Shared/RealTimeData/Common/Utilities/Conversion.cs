@@ -27,6 +27,8 @@ namespace Renlarex.Shared.RealTimeData.Common.Utilities
             value is string s && DateTime.TryParseExact(s.Trim(), "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out var d) ? d : ConversionHelper.ToDateTime(value);
         public static string ToString(object value) => ConversionHelper.ToString(value);
         public static string ToString(object value, bool useCurrentCulture) => ConversionHelper.ToString(value, useCurrentCulture);
+        // the form of the batch analyses (089) with the value's RealTimeData type (text either way)
+        public static string ToString(object value, bool useCurrentCulture, Enumerations.DataTypeSimple dataType) => ConversionHelper.ToString(value, useCurrentCulture);
         // the form the quick-entry data service (047) calls on a container value: as Renlarex.Core.Tools' ToString(trim)
         public static string ToString<T>(this T value, bool trim) => Renlarex.Core.Tools.ConversionExtensions.ToString(value, trim);
         public static short ToDBBoolean(object value) => ConversionHelper.ToDBBoolean(value);
