@@ -3330,3 +3330,8 @@ CREATE TABLE USysDataClasses (
     SqlText varchar(max) NULL
 )
 GO
+-- 087/089 (batch recipients, inherited analyses through 025's ChargenEmpfaengerData): the variants of both batches of a goods usage
+ALTER TABLE dalnoViaWareneinsatz ADD AuspraegungID int NULL
+GO
+ALTER TABLE dalnoViaWareneinsatz ADD WEAuspraegungID int NULL
+GO

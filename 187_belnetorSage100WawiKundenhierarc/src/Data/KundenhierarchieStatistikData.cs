@@ -199,15 +199,15 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.Data
             if (clauseDate.Length > 0)
             {
                 if (requestProp.Vergleichsdatum & clauseDateVergleich.Length > 0)
-                    recordsourceClause += " AND ((" + clauseDate.ToString().CustomReplace("KHKVKBel.", "KHKVKBelege.");
+                    recordsourceClause += " AND ((" + clauseDate.ToString().CustomReplace("KHKVKBelege.", "KHKVKBel.");
                 else
-                    recordsourceClause += " AND (" + clauseDate.ToString().CustomReplace("KHKVKBel.", "KHKVKBelege.");
+                    recordsourceClause += " AND (" + clauseDate.ToString().CustomReplace("KHKVKBelege.", "KHKVKBel.");
                 recordsourceClause += ")";
             }
 
             if (requestProp.Vergleichsdatum & clauseDateVergleich.Length > 0)
             {
-                recordsourceClause += " OR (" + clauseDateVergleich.ToString().CustomReplace("KHKVKBel.", "KHKVKBelege.");
+                recordsourceClause += " OR (" + clauseDateVergleich.ToString().CustomReplace("KHKVKBelege.", "KHKVKBel.");
                 recordsourceClause += ")";
                 if (clauseDate.Length > 0)
                     recordsourceClause += ")";

@@ -72,7 +72,7 @@ internal static class AnalysenMerkmalKtoSql
         }
         else
         {
-            strWhereClause = strMerVorgabeWhere.ToString().CustomReplace(tableName, "$&$");
+            strWhereClause = strMerVorgabeWhere.ToString().CustomReplace(tableName + ".", "$&$");
         }
 
         IGenericCommand cmd = man.MainDevice.GenericConnection.CreateSqlStringCommand(strWhereClause);

@@ -33,8 +33,10 @@ namespace Renlarex.Core.Tools
         public static bool Contains(this IEnumerable<string> values, string value, StringComparison comparison) =>
             values != null && values.Any(v => string.Equals(v, value, comparison));
 
-        /// <summary>Every occurrence of <paramref name="oldValue"/> replaced by <paramref name="newValue"/> (unchanged for an empty old value).</summary>
-        public static string CustomReplace(this string value, string oldValue, string newValue)
+        /// <summary>Every occurrence of <paramref name="oldValue"/> replaced by <paramref name="newValue"/> (unchanged for an empty old value).
+        /// The replacement comes first, the text to find second, as every caller has it (placeholders "$QUERY$", "[Charge]",
+        /// "$&amp;$" filled, prefixes removed with "").</summary>
+        public static string CustomReplace(this string value, string newValue, string oldValue)
         {
             if (string.IsNullOrEmpty(value) || string.IsNullOrEmpty(oldValue)) return value;
             return value.Replace(oldValue, newValue ?? string.Empty);
