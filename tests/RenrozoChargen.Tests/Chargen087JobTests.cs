@@ -1,6 +1,14 @@
+using System;
+using System.IO;
+using System.Linq;
+using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Auswertungen;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge;
+using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
+using RenlarexHost;
+using belnetor.Sage100.Integration.Data;
+using Dapper;
 using Xunit;
 
 namespace RenrozoChargen.Tests
@@ -41,5 +49,76 @@ namespace RenrozoChargen.Tests
             Assert.Equal("7", res.TryGetItem("_JobIdIn").Value);
             Assert.Equal("8", res.TryGetItem("_JobIdOut").Value);
         }
-    }
+    
+        // The company plus data\rnzc-087-seed.sql (recipient work table, document types and delivery note 7101).
+        private static Mandant Open087()
+        {
+            var file = RenrozoDatabase.NewFile();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "rnzc-087-seed.sql") });
+            return RenrozoDatabase.Open(file);
+        }
+
+        private static NamedParameters Run(Mandant man, MacroProcessBase macro, out bool cancel, out string message, params string[] nameValue)
+        {
+            var prms = new NamedParameters();
+            for (int i = 0; i < nameValue.Length; i += 2) prms.Add(new NamedParameter(nameValue[i], nameValue[i + 1]));
+            return macro.Run(man, prms, out cancel, out message);
+        }
+
+        // RNZ-22: the recipients of raw milk batch M-10/M1 (production 5001 made K-100 C1 and C2 from it) are written for the
+        // connection that the macro hands back for the report; the analyses report gets a connection id too.
+        [Fact]
+        public void PrepareChargenEmpfaenger_RecipientsOfRawMilk()
+        {
+            using (var man = Open087())
+            {
+                var res = Run(man, new PrepareChargenEmpfaenger(), out var cancel, out var msg, "Artikelnummer", "M-10", "ChargeVon", "M1", "ChargeBis", "M1",
+                    "AuspraegungID", "0", "MitWareneinsatz", "True", "MitPpsRueckmeldungen", "True");
+                Assert.False(cancel, msg);
+                var charges = man.MainDevice.RealConnection().Query<string>("SELECT Artikelnummer || '/' || Charge FROM tdalnoViaNachweis WHERE ConId = @ConId ORDER BY 1",
+                    new { ConId = int.Parse(res.TryGetItem("_ConnID").Value) }, man.MainDevice.RealTransaction()).ToList();
+                Assert.Equal(new[] { "K-100/C1", "K-100/C2", "M-10/M1" }, charges);
+                res = Run(man, new PrepareChargenAnalysen(), out cancel, out msg);
+                Assert.False(cancel, msg);
+                Assert.True(int.Parse(res.TryGetItem("_ConnID").Value) > 0);
+            }
+        }
+
+        // A range of batches is refused; a new trace of the same connection replaces the rows of the earlier one.
+        [Fact]
+        public void PrepareChargenEmpfaenger_RangeRefusedAndRerunReplaces()
+        {
+            using (var man = Open087())
+            {
+                Run(man, new PrepareChargenEmpfaenger(), out var cancel, out var msg, "Artikelnummer", "M-10", "ChargeVon", "M1", "ChargeBis", "M2");
+                Assert.True(cancel);
+                Assert.Contains("ChargeBis", msg);
+                Run(man, new PrepareChargenEmpfaenger(), out cancel, out msg, "Artikelnummer", "M-10", "ChargeVon", "M1", "ChargeBis", "M1", "MitPpsRueckmeldungen", "True");
+                Run(man, new PrepareChargenEmpfaenger(), out cancel, out msg, "Artikelnummer", "K-100", "ChargeVon", "C2", "ChargeBis", "C2", "MitPpsRueckmeldungen", "True");
+                Assert.False(cancel, msg);
+                Assert.Equal(0, man.Scalar<int>("SELECT COUNT(*) FROM tdalnoViaNachweis WHERE Artikelnummer = 'M-10'"));
+                Assert.Equal(1, man.Scalar<int>("SELECT COUNT(*) FROM tdalnoViaNachweis WHERE Artikelnummer = 'K-100' AND Charge = 'C2'"));
+            }
+        }
+
+        // RNZ-23: delivery notes ask for the QS protocol, offers do not; the protocol of delivery note 7101 has one line per
+        // inspected characteristic of K-100 batch C1.
+        [Fact]
+        public void PruefProtokollQS_FlagAndProtocolRows()
+        {
+            using (var man = Open087())
+            {
+                var res = Run(man, new PruefProtokollQS(), out var cancel, out var msg, "_Belegkennzeichen", "VVL", "_Erfassungsart", "4000", "_BelegartMitPruefProtokoll", "");
+                Assert.False(cancel, msg);
+                Assert.Equal("TRUE", res.TryGetItem("_BelegartMitPruefProtokoll").Value);
+                res = Run(man, new PruefProtokollQS(), out cancel, out msg, "_Belegkennzeichen", "VVA", "_Erfassungsart", "4000", "_BelegartMitPruefProtokoll", "");
+                Assert.Equal("FALSE", res.TryGetItem("_BelegartMitPruefProtokoll").Value);
+
+                var prms = new NamedParameters { new NamedParameter("rpErfassungsart", "4000"), new NamedParameter("rpBelID", "7101") };
+                var rows = new belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.BusinessProcesses.PruefProtokollQS().Run(man, prms, new RowSet());
+                Assert.Null(rows.ErrorMessage);
+                Assert.Equal(new[] { "C1:1", "C1:2" }, rows.Select(r => r["Charge"] + ":" + r["MerkmalID"]).OrderBy(x => x).ToArray());
+            }
+        }
+}
 }
