@@ -181,8 +181,12 @@ namespace SqlServerStandIn
         private static readonly Regex DateLiteral = new Regex(@"^'\d{4}-\d{2}-\d{2}(?:[ T]\d{2}:\d{2}(?::\d{2}(?:\.\d+)?)?)?'$");
 
         /// <summary>A date literal in the text form the file keeps dates in, so that dates compare as text.</summary>
+        private static readonly Regex DmyDateLiteral = new Regex(@"^'\d{2}\.\d{2}\.\d{4}'$"); // '30.12.1899' under SET DATEFORMAT dmy (101)
+
         private static string CanonicalDate(string literal)
         {
+            if (DmyDateLiteral.IsMatch(literal))
+                return "'" + SqlServerFunctions.Format(DateTime.ParseExact(literal.Trim('\''), "dd.MM.yyyy", System.Globalization.CultureInfo.InvariantCulture)) + "'";
             if (!DateLiteral.IsMatch(literal)) return literal;
             var d = DateTime.Parse(literal.Trim('\''), System.Globalization.CultureInfo.InvariantCulture);
             return "'" + SqlServerFunctions.Format(d) + "'";
