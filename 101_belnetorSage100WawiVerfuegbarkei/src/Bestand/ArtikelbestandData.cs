@@ -150,6 +150,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand
                               a.AuspraegungId,
                               a.Datum.Date
                           } into b
+                          orderby b.Key.Date
                           select new
                           {
                               b.Key.Artikelnummer,

@@ -1,4 +1,4 @@
--- the scheduled availability tasks (007/103, TASK-13…15): warehouse 1 counts for availability, 40 pieces of A-100 on stock
+-- the scheduled availability tasks (007/103, TASK-13…15), loaded after verf-seed.sql: warehouse 1 counts for availability, 40 pieces of A-100 on stock
 ALTER TABLE ELBELORLagerorte ADD USER_VerfuegbarkeitTransportzeit int
 GO
 ALTER TABLE ELBELORLagerorte ADD USER_BeruecksichtigungInVerfuegbarkeit smallint

@@ -313,6 +313,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                     var pos = new BelegPosition(this)
                     {
                         Handle = Get<int>(r, "BelPosID"),
+                        BelegHandle = handle,
                         Positionsnummer = Get<string>(r, "Position"),
                         Positionstyp = (Positionstyp)Get<int>(r, "Positionstyp", (int)Positionstyp.Artikel),
                         Artikelnummer = Get<string>(r, "Artikelnummer"),

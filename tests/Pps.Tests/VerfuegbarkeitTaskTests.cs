@@ -1,0 +1,97 @@
+using System;
+using System.Linq;
+using System.Threading;
+using belnetor.GeplanteAufgaben.Extensibility;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.Verfuegbarkeit;
+using Xunit;
+
+namespace Pps.Tests
+{
+    /// <summary>The scheduled availability tasks of 007 as the task runner starts them (catalog of 007, Run on the Mandant).
+    /// Seed: 40 pieces of A-100 on stock; open orders take 10 on 2026-12-21 (5001) and 36 on 2026-12-22 (5002), a purchase
+    /// order brings 20 on 2026-12-28; pre-order 7001 waits to become an order.</summary>
+    public class VerfuegbarkeitTaskTests
+    {
+        private static readonly string[] Seeds = { "verf-seed.sql", "verf-task-seed.sql" };
+
+        private static void RunTask(string db, string key)
+        {
+            var catalog = new TaskHandlerCatalog();
+            catalog.Add(typeof(belnetor.GeplanteAufgaben.Verfuegbarkeit.Jobs.VerarbeitungVerfuegbarkeitMengeHeute).Assembly);
+            using (var man = TestHost.Open(db))
+                catalog.Run(key, "", man, man.Id, man.MainDevice.ConnectionAdoNet.RealConnection, CancellationToken.None, null);
+        }
+
+        private static string[] Verlauf(string db)
+        {
+            using (var man = TestHost.Open(db))
+                return man.MainDevice.Query<VerfuegbarkeitBestandItem>("select Lieferdatum, Bestand from tAbaVerfuegbarkeitBestand order by Lieferdatum")
+                    .Select(t => $"{t.Lieferdatum:MM-dd}={t.Bestand:0}").ToArray();
+        }
+
+        // TASK-14: stock 40 less the open pre-order's 5 today (counted before the later dates), then -10, -36, +20 by date;
+        // today's available quantity is the lowest point of the curve.
+        [Fact]
+        public void MengeHeute_StoresLowestPointOfCurve()
+        {
+            var db = TestHost.NewFile(Seeds);
+            RunTask(db, "VerarbeitungVerfuegbarkeitMengeHeute");
+            Assert.Equal(new[] { "12-18=35", "12-21=25", "12-22=-11", "12-28=9" }, Verlauf(db));
+            Assert.Equal(-11m, TestHost.Scalar<decimal>(db, "select USER_MengeVerfuegbarHeute from ELBELORArtikelVarianten where Artikelnummer = 'A-100'"));
+        }
+
+        // TASK-13: A-100 falls short on 2026-12-22; order 5002's 36 pieces move to the receipt on 2026-12-28 (protocol
+        // row, document saved), 5001's 10 pieces stay, the variant is marked as done.
+        [Fact]
+        public void LieferterminVerschiebung_MovesShortPositionToReceipt()
+        {
+            var db = TestHost.NewFile(Seeds);
+            RunTask(db, "VerarbeitungVerfuegbarkeitLieferterminVerschiebung");
+            Assert.Equal(new DateTime(2026, 12, 28), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
+            Assert.Equal(new DateTime(2026, 12, 21), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 102"));
+            using (var man = TestHost.Open(db))
+                Assert.Equal("3/301: 36 12-22 -> 12-28", man.MainDevice.Query<VerfuegbarkeitProtokollItem>("select * from tAbaVerfuegbarkeitLieferterminProtokoll")
+                    .Select(p => $"{p.BelId}/{p.BelPosId}: {p.MengeBasis:0} {p.LieferterminUrsprung:MM-dd} -> {p.Liefertermin:MM-dd}").Single());
+            Assert.NotNull(TestHost.Scalar<DateTime?>(db, "select USER_VerschiebungLieferterminDone from ELBELORArtikelVarianten where Artikelnummer = 'A-100'"));
+        }
+
+        // TASK-15: pre-order 7001 becomes an order (VVB) that references it; its past delivery date becomes today and the
+        // pre-order leaves the list of documents to convert.
+        [Fact]
+        public void Vorbestellbelege_ConvertsPreOrderIntoOrder()
+        {
+            var db = TestHost.NewFile(Seeds);
+            RunTask(db, "VerarbeitungVorbestellbelege");
+            Assert.Equal("VVB", TestHost.Scalar<string>(db, "select Belegkennzeichen from ELBELORVKBelege where ReferenzBelID = 4"));
+            Assert.Equal(5m, TestHost.Scalar<decimal>(db, "select p.MengeBasis from ELBELORVKBelegePositionen p inner join ELBELORVKBelege b on b.Mandant = p.Mandant and b.BelID = p.BelID where b.ReferenzBelID = 4"));
+            Assert.Equal(DateTime.Today, TestHost.Scalar<DateTime>(db, "select p.Liefertermin from ELBELORVKBelegePositionen p inner join ELBELORVKBelege b on b.Mandant = p.Mandant and b.BelID = p.BelID where b.ReferenzBelID = 4"));
+            Assert.Equal(0, TestHost.Scalar<int>(db, "select count(*) from abaVwVorbestellbelegeOhneBestellbelege"));
+        }
+
+        // Status 0 (Vorbereitet, property 250204132): the shift is only written to the protocol, the documents stay.
+        [Fact]
+        public void LieferterminVerschiebung_Vorbereitet_OnlyProtocol()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var man = TestHost.Open(db))
+                man.MainDevice.Execute("update ELBELORMandanten set Wert = '0' where Eigenschaft = 250204132");
+            RunTask(db, "VerarbeitungVerfuegbarkeitLieferterminVerschiebung");
+            Assert.Equal(new DateTime(2026, 12, 22), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
+            Assert.Equal(1, TestHost.Scalar<int>(db, "select count(*) from tAbaVerfuegbarkeitLieferterminProtokoll where BelPosID = 301"));
+        }
+
+        // Grace days (property 250204102, working days) delay receipts only: 2 days move the purchase order from Monday
+        // 2026-12-28 to Wednesday 2026-12-30; a warehouse not flagged for availability adds no stock.
+        [Fact]
+        public void MengeHeute_GraceDaysAndWarehouseFlag()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var man = TestHost.Open(db))
+                man.MainDevice.Execute("insert into ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) values (1, 250204102, 0, '*', '2');"
+                    + " update ELBELORLagerorte set USER_BeruecksichtigungInVerfuegbarkeit = 0 where Lagerkennung = 'L1'");
+            RunTask(db, "VerarbeitungVerfuegbarkeitMengeHeute");
+            Assert.Equal(new[] { "12-18=-5", "12-21=-15", "12-22=-51", "12-30=-31" }, Verlauf(db));
+        }
+    }
+}
