@@ -9,11 +9,13 @@ using Xunit;
 namespace Pps.Tests
 {
     /// <summary>The scheduled availability tasks of 007 as the task runner starts them (catalog of 007, Run on the Mandant).
-    /// Seed: 40 pieces of A-100 on stock; open orders take 10 on 2026-12-21 (5001) and 36 on 2026-12-22 (5002), a purchase
-    /// order brings 20 on 2026-12-28; pre-order 7001 waits to become an order.</summary>
+    /// Seed (dates from today, D(n) = today + n days): 40 pieces of A-100 on stock; open orders take 10 on D(3) (5001) and
+    /// 36 on D(4) (5002), a purchase order brings 20 on D(10); pre-order 7001 waits to become an order.</summary>
     public class VerfuegbarkeitTaskTests
     {
         private static readonly string[] Seeds = { "verf-seed.sql", "verf-task-seed.sql" };
+
+        private static DateTime D(int days) => DateTime.Today.AddDays(days);
 
         private static void RunTask(string db, string key)
         {
@@ -37,21 +39,21 @@ namespace Pps.Tests
         {
             var db = TestHost.NewFile(Seeds);
             RunTask(db, "VerarbeitungVerfuegbarkeitMengeHeute");
-            Assert.Equal(new[] { "12-18=35", "12-21=25", "12-22=-11", "12-28=9" }, Verlauf(db));
+            Assert.Equal(new[] { $"{D(0):MM-dd}=35", $"{D(3):MM-dd}=25", $"{D(4):MM-dd}=-11", $"{D(10):MM-dd}=9" }, Verlauf(db));
             Assert.Equal(-11m, TestHost.Scalar<decimal>(db, "select USER_MengeVerfuegbarHeute from ELBELORArtikelVarianten where Artikelnummer = 'A-100'"));
         }
 
-        // TASK-13: A-100 falls short on 2026-12-22; order 5002's 36 pieces move to the receipt on 2026-12-28 (protocol
+        // TASK-13: A-100 falls short on D(4); order 5002's 36 pieces move to the receipt on D(10) (protocol
         // row, document saved), 5001's 10 pieces stay, the variant is marked as done.
         [Fact]
         public void LieferterminVerschiebung_MovesShortPositionToReceipt()
         {
             var db = TestHost.NewFile(Seeds);
             RunTask(db, "VerarbeitungVerfuegbarkeitLieferterminVerschiebung");
-            Assert.Equal(new DateTime(2026, 12, 28), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
-            Assert.Equal(new DateTime(2026, 12, 21), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 102"));
+            Assert.Equal(D(10), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
+            Assert.Equal(D(3), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 102"));
             using (var man = TestHost.Open(db))
-                Assert.Equal("3/301: 36 12-22 -> 12-28", man.MainDevice.Query<VerfuegbarkeitProtokollItem>("select * from tAbaVerfuegbarkeitLieferterminProtokoll")
+                Assert.Equal($"3/301: 36 {D(4):MM-dd} -> {D(10):MM-dd}", man.MainDevice.Query<VerfuegbarkeitProtokollItem>("select * from tAbaVerfuegbarkeitLieferterminProtokoll")
                     .Select(p => $"{p.BelId}/{p.BelPosId}: {p.MengeBasis:0} {p.LieferterminUrsprung:MM-dd} -> {p.Liefertermin:MM-dd}").Single());
             Assert.NotNull(TestHost.Scalar<DateTime?>(db, "select USER_VerschiebungLieferterminDone from ELBELORArtikelVarianten where Artikelnummer = 'A-100'"));
         }
@@ -77,12 +79,12 @@ namespace Pps.Tests
             using (var man = TestHost.Open(db))
                 man.MainDevice.Execute("update ELBELORMandanten set Wert = '0' where Eigenschaft = 250204132");
             RunTask(db, "VerarbeitungVerfuegbarkeitLieferterminVerschiebung");
-            Assert.Equal(new DateTime(2026, 12, 22), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
+            Assert.Equal(D(4), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
             Assert.Equal(1, TestHost.Scalar<int>(db, "select count(*) from tAbaVerfuegbarkeitLieferterminProtokoll where BelPosID = 301"));
         }
 
-        // Grace days (property 250204102, working days) delay receipts only: 2 days move the purchase order from Monday
-        // 2026-12-28 to Wednesday 2026-12-30; a warehouse not flagged for availability adds no stock.
+        // Grace days (property 250204102, working days) delay receipts only: 2 days move the purchase order from D(10)
+        // to 2 working days (Monday to Friday) later; a warehouse not flagged for availability adds no stock.
         [Fact]
         public void MengeHeute_GraceDaysAndWarehouseFlag()
         {
@@ -91,7 +93,9 @@ namespace Pps.Tests
                 man.MainDevice.Execute("insert into ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) values (1, 250204102, 0, '*', '2');"
                     + " update ELBELORLagerorte set USER_BeruecksichtigungInVerfuegbarkeit = 0 where Lagerkennung = 'L1'");
             RunTask(db, "VerarbeitungVerfuegbarkeitMengeHeute");
-            Assert.Equal(new[] { "12-18=-5", "12-21=-15", "12-22=-51", "12-30=-31" }, Verlauf(db));
+            var receipt = D(10);
+            for (int i = 0; i < 2; ) if ((receipt = receipt.AddDays(1)).DayOfWeek != DayOfWeek.Saturday && receipt.DayOfWeek != DayOfWeek.Sunday) i++;
+            Assert.Equal(new[] { $"{D(0):MM-dd}=-5", $"{D(3):MM-dd}=-15", $"{D(4):MM-dd}=-51", $"{receipt:MM-dd}=-31" }, Verlauf(db));
         }
     }
 }
