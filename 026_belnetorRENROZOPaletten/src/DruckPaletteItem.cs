@@ -56,6 +56,7 @@ namespace belnetor.RENROZO.Paletten
             {
                 var druckPos = new DruckPalettePosItem();
                 var clone = pos.Clone(result, true);
+                result.Positionen.Remove(clone); // Clone adds the copy to result: the print position stands in its place
                 foreach (var prop in typeof(PalettePosItem).GetProperties().Where(p => p.CanWrite && p.GetIndexParameters().Length == 0))
                     prop.SetValue(druckPos, prop.GetValue(clone));
                 result.Positionen.Add(druckPos);

@@ -2,7 +2,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
 {
     /// <summary>
     /// Where a labelling session runs: by hand, for a production order, an Ek/Vk document
-    /// position, or at a device (scanner/PLC, 091). 092's macros pass the value as a number.
+    /// position. 092's macros pass the value as a number.
     /// </summary>
     public enum EtikettierungBereich
     {
@@ -10,7 +10,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
         Pps = 1,
         Ek = 2,
         Vk = 3,
-        Drucker = 4,
+        // 091 names Pps this way: the device (scanner/PLC) labels the order started at its work place ("Nur Pps")
+        Drucker = Pps,
         // EtikettierungData (090) names Ek this way
         EK = Ek
     }

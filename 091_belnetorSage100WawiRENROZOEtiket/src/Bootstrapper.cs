@@ -64,7 +64,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung.Host
                 var conn = GetDataConnection(serialPortManager);
                 var man = GetMandant(serialPortManager, conn);
 
-                foreach (var commandKey in serialPortManager.Commands.Keys)
+                foreach (var commandKey in serialPortManager.Commands.Keys.ToList())
                 {
                     try
                     {
