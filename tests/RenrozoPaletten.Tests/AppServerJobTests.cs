@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using System.Threading.Tasks;
+using belnetor.Sage100.Integration.Data;
 using RenlarexHost;
 using Xunit;
 
@@ -18,7 +19,7 @@ namespace RenrozoPaletten.Tests
         // RNZ-30: the scanner at work place AP07 sends "AP07START" on the serial port: the server answers
         // "AP07START_WAIT" at once, creates a shipping unit of 24 K-100 for order 5001 started there, and answers "AP07START_OK".
         [Fact]
-        public void ScannerAnPort_ErzeugtVersandeinheitUndAntwortet()
+        public async Task ScannerAnPort_ErzeugtVersandeinheitUndAntwortet()
         {
             var root = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(root, "belnetor.sln"))) root = Path.GetDirectoryName(root);
@@ -32,7 +33,7 @@ namespace RenrozoPaletten.Tests
             var log = new StringBuilder();
             try
             {
-                Assert.True(Task.Run(() => { while (ptys.Count < 2) Task.Delay(50).Wait(); }).Wait(10000), "socat gave no pty pair");
+                Assert.True(await Within(Task.Run(async () => { while (ptys.Count < 2) await Task.Delay(50); }), 10000), "socat gave no pty pair");
                 var plugin = Path.Combine(Path.GetTempPath(), "rnz30-" + Guid.NewGuid().ToString("N"));
                 Directory.CreateDirectory(plugin);
                 foreach (var f in Directory.GetFiles(Path.Combine(root, "091_belnetorSage100WawiRENROZOEtiket", "src", "bin", "Debug", "net48")))
@@ -43,8 +44,8 @@ namespace RenrozoPaletten.Tests
 
                 appServer = Start("mono", "\"" + Path.Combine(server, "AppServer.exe") + "\" --connection \"rnz30=" + file + "\" --seconds 60 \"" + Path.Combine(plugin, Host + ".dll") + "\"",
                     Path.Combine(server, "ptyserial.so"), Path.Combine(plugin, "print"), line => { lock (log) log.AppendLine(line); });
-                Assert.True(Task.Run(() => { while (!log.ToString().Contains("App server running")) Task.Delay(50).Wait(); }).Wait(30000), log.ToString());
-                Task.Delay(1000).Wait();
+                Assert.True(await Within(Task.Run(async () => { while (!log.ToString().Contains("App server running")) await Task.Delay(50); }), 30000), log.ToString());
+                await Task.Delay(1000);
 
                 var answer = new StringBuilder();
                 using (var scanner = new FileStream(ptys[1], FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1))
@@ -54,7 +55,7 @@ namespace RenrozoPaletten.Tests
                     scanner.Flush();
                     var buffer = new byte[256];
                     var reading = Task.Run(() => { int n; while (!answer.ToString().Contains("_OK") && (n = scanner.Read(buffer, 0, buffer.Length)) > 0) answer.Append(Encoding.ASCII.GetString(buffer, 0, n)); });
-                    Assert.True(reading.Wait(30000), "no answer on the port; server log:\n" + log);
+                    Assert.True(await Within(reading, 30000), "no answer on the port; server log:\n" + log);
                 }
                 Assert.Equal(new[] { "AP07START_WAIT", "AP07START_OK" }, answer.ToString().Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries).Select(s => s.Trim()));
             }
@@ -70,6 +71,8 @@ namespace RenrozoPaletten.Tests
                 Assert.Equal(24m, dev.ExecuteScalar<decimal>("select pp.MengeBasis from abaPalettenPos pp join abaPaletten p on p.Versandeinheit = pp.Versandeinheit where p.ProdAuftragNr = 5001 and p.MaschinenNr = 'AP07'", null));
             }
         }
+
+        private static async Task<bool> Within(Task task, int milliseconds) => await Task.WhenAny(task, Task.Delay(milliseconds)) == task;
 
         private static Process Start(string program, string arguments, string preload, string printDir, Action<string> onLine)
         {
