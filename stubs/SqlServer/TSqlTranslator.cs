@@ -193,8 +193,9 @@ namespace SqlServerStandIn
             return Regex.Replace(code, Mark + @"(\d+)" + Mark, m => literals[int.Parse(m.Groups[1].Value)]);
         }
 
-        // an UPDATE may follow the common table expressions it joins (WITH c(…) AS (…) UPDATE t SET … FROM t JOIN c …: 050)
-        private static readonly Regex UpdateHead = new Regex(@"^(?<cte>\s*WITH\b.*\))?\s*UPDATE\s+(\[?\w+\]?)\s+SET\s+", Opt | RegexOptions.Singleline);
+        // an UPDATE may follow the common table expressions it joins (WITH c(…) AS (…) UPDATE t SET … FROM t JOIN c …: 050),
+        // or open a procedure's BEGIN … END (052/053 abaProcDis*)
+        private static readonly Regex UpdateHead = new Regex(@"^(?<cte>\s*WITH\b.*\))?(?<begin>\s*BEGIN\s)?\s*UPDATE\s+(\[?\w+\]?)\s+SET\s+", Opt | RegexOptions.Singleline);
         private static readonly Regex FirstFromItem = new Regex(@"^\s*(\[?\w+\]?)(?:\s+(?:AS\s+)?(?!(?:INNER|LEFT|RIGHT|FULL|CROSS|JOIN|WHERE)\b)(\[?\w+\]?))?", Opt);
         private static readonly Regex QualifiedTarget = new Regex(@"(^|,)(\s*)\[?\w+\]?\.(\[?\w+\]?\s*=)", Opt);
         private static readonly Regex JoinWord = new Regex(@"\b(?:(?:INNER|LEFT|RIGHT|FULL|CROSS)\s+)?(?:OUTER\s+)?JOIN\b", Opt);
@@ -247,7 +248,7 @@ namespace SqlServerStandIn
                 result = "UPDATE " + table + " AS " + alias + " SET " + setPart + " FROM " + rest.Substring(join.Index + join.Length, on - join.Index - join.Length)
                          + (next.Success ? " " + rest.Substring(next.Index) : "") + " WHERE (" + cond.Trim() + ")" + (wherePart == null ? "" : " AND (" + wherePart + ")");
             }
-            return code.Substring(0, head.Index) + (head.Groups["cte"].Success ? head.Groups["cte"].Value + " " : "") + result + code.Substring(end);
+            return code.Substring(0, head.Index) + (head.Groups["cte"].Success ? head.Groups["cte"].Value + " " : "") + head.Groups["begin"].Value + " " + result + code.Substring(end);
         }
 
         /// <summary>
