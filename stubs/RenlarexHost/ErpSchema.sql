@@ -3322,3 +3322,16 @@ ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NU
 GO
 ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
 GO
+
+-- 089 (batch analyses): the AppDesigner's data classes (search classes) that DataClassLogic checks a value against:
+-- the query of each (parameters @Mandant, @Value1, @Value2; first column the key, second the matchcode)
+CREATE TABLE USysDataClasses (
+    Name varchar(255) NOT NULL PRIMARY KEY,
+    SqlText varchar(max) NULL
+)
+GO
+-- 087/089 (batch recipients, inherited analyses through 025's ChargenEmpfaengerData): the variants of both batches of a goods usage
+ALTER TABLE dalnoViaWareneinsatz ADD AuspraegungID int NULL
+GO
+ALTER TABLE dalnoViaWareneinsatz ADD WEAuspraegungID int NULL
+GO
