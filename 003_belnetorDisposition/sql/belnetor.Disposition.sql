@@ -528,3 +528,42 @@ BEGIN
      ORDER BY Nr, Pos;
 END
 GO
+-- The switch template of a production article (RessSwitchManager, AutoDispoData.GetSwitchAuftraegTemplate): the head as in
+-- abaProcDisAutoDispoPpsTemplate (HerkunftTyp 4) with the materials of the article's other released resource list
+-- (the first variant, Status 'G', other than @VarianteIst), the variant returned with every row; no rows without one.
+CREATE PROCEDURE abaProcDisAutoDispoPpsSwitchAuftraegeTemplate @Mandant smallint, @Artikelnummer varchar(255), @AuspraegungId int, @VarianteIst varchar(255)
+AS
+BEGIN
+    DELETE FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 4;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT k.Mandant, 4, 1, 0, NEWID(), NEWID(), NULL, k.Standort, k.Artikelnummer, k.AuspraegungID, k.Matchcode, 0, k.SchwundSatz, 1,
+           k.UmrechnungsFaktor, NULL, NULL, k.Wiederbeschaffungszeit, k.Beschaffungszyklus, k.Planungszyklus, k.Prioritaet, 0, k.Lagerfuehrung,
+           k.Produktgruppe, k.WiederVerfuegbarDatum, k.BestandRW
+      FROM abavwDisAutoDispoKopf k
+     WHERE k.Mandant = @Mandant AND k.Artikelnummer = @Artikelnummer AND k.AuspraegungID = @AuspraegungId
+       AND EXISTS (SELECT 1 FROM ELBELORPpsRessourcenKopf r WHERE r.Mandant = @Mandant AND r.Artikelnummer = @Artikelnummer
+                      AND r.AuspraegungID = @AuspraegungId AND r.[Status] = 'G' AND r.Variante <> ISNULL(@VarianteIst, ''));
+    UPDATE tabaDisAutoDispoTemplate SET InternalId = HauptId WHERE Mandant = @Mandant AND HerkunftTyp = 4;
+    INSERT INTO tabaDisAutoDispoTemplate (Mandant, HerkunftTyp, Nr, Pos, HauptId, InternalId, InternalParentId, Standort, Artikelnummer, AuspraegungID,
+           Matchcode, Sollmenge, SchwundSatz, Menge, UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus,
+           Planungszyklus, Prioritaet, FaEbene, Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum)
+    SELECT h.Mandant, 4, h.Nr, p.Position, h.HauptId, NEWID(), h.InternalId, h.Standort, c.Artikelnummer, c.AuspraegungID, c.Matchcode,
+           0, c.Schwund, p.Menge, c.UmrechnungsFaktorLME, NULL, NULL, c.WiederbeschaffungszeitIntern, c.Beschaffungszyklus,
+           c.Planungszyklus, h.Prioritaet, 1, c.Lagerfuehrung, c.Produktgruppe, NULL, 0
+      FROM tabaDisAutoDispoTemplate h
+     INNER JOIN ELBELORPpsRessourcenPositionen p ON p.Mandant = h.Mandant AND p.Artikelnummer = h.Artikelnummer AND p.AuspraegungIDKopf = h.AuspraegungID
+     INNER JOIN abaDisArtikel c ON c.Mandant = p.Mandant AND c.Artikelnummer = p.RessourceNummer AND c.AuspraegungID = ISNULL(p.AuspraegungID, 0)
+     WHERE h.Mandant = @Mandant AND h.HerkunftTyp = 4 AND h.Pos = 0
+       AND p.Variante = (SELECT MIN(r.Variante) FROM ELBELORPpsRessourcenKopf r WHERE r.Mandant = @Mandant AND r.Artikelnummer = @Artikelnummer
+                            AND r.AuspraegungID = @AuspraegungId AND r.[Status] = 'G' AND r.Variante <> ISNULL(@VarianteIst, ''));
+    SELECT HauptId, InternalId, InternalParentId, Mandant, Standort, Artikelnummer, AuspraegungID, Matchcode, Sollmenge, SchwundSatz, Menge,
+           UmrechnungsFaktor, Sollendetermin, DisponierenHorizont, Wiederbeschaffungszeit, Beschaffungszyklus, Planungszyklus, Prioritaet, FaEbene,
+           Lagerfuehrung, Produktgruppe, WiederVerfuegbarDatum, UnterdeckungRWDatum, HerkunftTyp,
+           (SELECT MIN(r.Variante) FROM ELBELORPpsRessourcenKopf r WHERE r.Mandant = @Mandant AND r.Artikelnummer = @Artikelnummer
+               AND r.AuspraegungID = @AuspraegungId AND r.[Status] = 'G' AND r.Variante <> ISNULL(@VarianteIst, '')) AS Variante
+      FROM tabaDisAutoDispoTemplate WHERE Mandant = @Mandant AND HerkunftTyp = 4
+     ORDER BY Pos;
+END
+GO

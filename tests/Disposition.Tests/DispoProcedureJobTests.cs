@@ -109,5 +109,24 @@ namespace Disposition.Tests
                 Assert.Equal(60m, Convert.ToDecimal(use.BedarfMengeBasis));
             }
         }
+            // The planning run's resource switch (003 RessSwitchManager) takes the loaf's other released resource list 2
+        // (0.7 kg flour) as template, not the list 1 it runs on (abaProcDisAutoDispoPpsSwitchAuftraegeTemplate).
+        [Fact]
+        public void SwitchTemplate_OtherReleasedResourceList()
+        {
+            using (var man = Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("insert into ELBELORPpsRessourcenKopf (Mandant, Artikelnummer, Variante, AuspraegungID, [Status], Bezeichnung1, Matchcode, LosVon, LosBis) values (1, 'D-200', '2', 0, 'G', 'Brot 2', 'Brot', 1, 10000)");
+                conn.Execute("insert into ELBELORPpsRessourcenPositionen (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position, RessourceTyp, RessourceNummer, AuspraegungID, Menge) values (1, 'D-200', '2', 0, 1, 'MA', 'D-100', 0, 0.7)");
+                var template = belnetor.Disposition.AutoDispoData.GetSwitchAuftraegTemplate(conn, man.MainDevice.RealTransaction(), 1, "D-200", 0, "1");
+                Assert.Equal("D-200", template.Artikelnummer);
+                Assert.Equal("2", template.Variante);
+                var material = Assert.Single(template.SubItems);
+                Assert.Equal("D-100", material.Artikelnummer);
+                Assert.Equal(0.7m, material.Menge);
+                Assert.Null(belnetor.Disposition.AutoDispoData.GetSwitchAuftraegTemplate(conn, man.MainDevice.RealTransaction(), 1, "D-100", 0, "1"));
+            }
+        }
     }
 }
