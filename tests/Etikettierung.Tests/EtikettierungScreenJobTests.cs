@@ -95,7 +95,7 @@ namespace Etikettierung.Tests
             Assert.Equal(new[] { "FALSE", "FALSE", "TRUE" }, new[] { "_AnzahlEtikettenAenderbar", "_OhneNachfrageDrucken", "_NurFertigartikelDrucken" }.Select(n => Value(p, n)).ToArray());
         }
 
-        // ETI-13: address labels: a "from" address after the "to" address is refused (case-insensitive), equal bounds pass.
+        // ETI-13: address labels: a "from" address after the "to" address is refused (case-insensitive), equal bounds pass;
         [Fact]
         public void Adress_Validation_Range()
         {
@@ -105,6 +105,20 @@ namespace Etikettierung.Tests
             Assert.Equal("Der Wert D200 der Eigenschaft Adresse ist nicht kleiner gleich dem Vergleichswert D100", msg);
             Run(new MacroProcessAdressEtikettendruck(), man, out cancel, out msg, "_Methode=Validation", "_Class=Adresse", "AdresseVon=d100", "AdresseBis=D100");
             Assert.False(cancel, msg);
+
+            // the address rows of the label report get their formatted address, the postal one when asked for and complete,
+            // each row twice (business process AdressEtikettDataSourcePrepare)
+            var rows = new RowSet { Columns = { "Anrede", "Name1", "Name2", "LieferZusatz", "LieferStrasse", "LieferLand", "LieferPlz", "LieferOrt",
+                                                "PostZusatz", "PostStrasse", "PostLand", "PostPlz", "PostOrt", "Anschrift" } };
+            var row = new Row();
+            foreach (var c in rows.Columns) row.Fill(c, "");
+            row["Name1"] = "Kunde Post"; row["LieferStrasse"] = "Hafenweg 1"; row["LieferLand"] = "D"; row["LieferPlz"] = "20457"; row["LieferOrt"] = "Hamburg";
+            row["PostStrasse"] = "Postfach 12"; row["PostLand"] = "D"; row["PostPlz"] = "20001"; row["PostOrt"] = "Hamburg";
+            rows.Add(row);
+            var labels = new AdressEtikettDataSourcePrepare().Run(man, new NamedParameters { new NamedParameter("rpAnzahl", "2"), new NamedParameter("rpAbweichendePostanschrift", "true") }, rows, null, null);
+            Assert.Null(labels.ErrorMessage);
+            Assert.Equal(2, labels.Count);
+            Assert.Contains("Postfach 12", (string)labels[0]["Anschrift"]);
         }
 
         // ETI-20: the report's rows are repeated: by the parameter rpAnzahl for every row, or by each row's AnzahlEtiketten
