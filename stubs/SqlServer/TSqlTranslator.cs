@@ -252,7 +252,7 @@ namespace SqlServerStandIn
                 result = "UPDATE " + table + " AS " + alias + " SET " + setPart + " FROM " + rest.Substring(join.Index + join.Length, on - join.Index - join.Length)
                          + (next.Success ? " " + rest.Substring(next.Index) : "") + " WHERE (" + cond.Trim() + ")" + (wherePart == null ? "" : " AND (" + wherePart + ")");
             }
-            return code.Substring(0, head.Index) + (head.Groups["cte"].Success ? head.Groups["cte"].Value + " " : "") + head.Groups["begin"].Value + " " + result + code.Substring(end);
+            return code.Substring(0, head.Index) + (head.Groups["cte"].Success ? head.Groups["cte"].Value + " " : "") + (head.Groups["begin"].Success ? head.Groups["begin"].Value + " " : "") + result + code.Substring(end);
         }
 
         /// <summary>
