@@ -74,4 +74,13 @@ Public Class abaEnum
         AnzahlIEKartonProLage = 1
     End Enum
 
+    ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name; 015, 018,
+    ''' 019 name them here).</summary>
+    Public Enum abaGarritixListId
+        RueckverfolgbarkeitPaletteVerarbeitet = 1
+        PalettenStammdatenSave = 2
+        garritixRueckverfolgbarkeitChargenpositionSaveBefore = 3
+        garritixRueckverfolgbarkeitAnalyseWareneingangsmenge = 4
+    End Enum
+
 End Class

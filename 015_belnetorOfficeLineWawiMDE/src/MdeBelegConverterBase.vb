@@ -1146,7 +1146,7 @@ Public MustInherit Class MdeBelegConverterBase
 #End Region
 
 #Region "Events"
-    Public Event MessageBox As EventHandler(Of MessageBoxEventArgs)
+    Public Event MessageBox As EventHandler(Of belnetor.OfficeLine.Integration.MessageBoxEventArgs)
     Public Event MeterInit(sender As Object, e As TaskMeterInitEventArgs)
     Public Event MeterRemove(sender As Object, e As EventArgs)
     Public Event MeterUpdate(sender As Object, e As TaskMeterUpdateEventArgs)

@@ -6,7 +6,6 @@ Imports Renlarex.OfficeLine.Wawi.Basic
 Imports Renlarex.OfficeLine.Wawi.Tools
 Imports Renlarex.OfficeLine.Wawi.BelegEngine
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
-Imports Renlarex.OfficeLine.Pps.Fertigungsauftrag
 
 Partial Public MustInherit Class MdeBelegConverterBaseAbf
     Inherits MdeBelegConverterBase

@@ -16,7 +16,7 @@ Partial Public Class MdeBelegHelper
     ''' references and spreads any quantity still open over them. The line's own quantities
     ''' change only when mitMenge is True.
     ''' </summary>
-    Public Shared Sub SubstractMdePosRef(mdePos As Renlarex.OfficeLine.Data.Entities.Main.MdeBelegPosition, mdePosRefSubst As Renlarex.OfficeLine.Data.Entities.Main.MdePositionReferenz, mitMenge As Boolean)
+    Public Shared Sub SubstractMdePosRef(mdePos As MdeBelegPosition, mdePosRefSubst As MdePositionReferenz, mitMenge As Boolean)
         Try
             Dim subMdeRefMenge As Decimal = 0
 
@@ -33,7 +33,7 @@ Partial Public Class MdeBelegHelper
             ' directly followed by Exit For, so no index past the removal is read.
             Dim count As Integer = mdePos.MdePosReferenzen.Count - 1
             For i As Integer = 0 To count
-                Dim refPos As Renlarex.OfficeLine.Data.Entities.Main.MdePositionReferenz = mdePos.MdePosReferenzen(i)
+                Dim refPos As MdePositionReferenz = mdePos.MdePosReferenzen(i)
                 ' Is compares object identity, so an equal-looking copy of the reference does
                 ' not match here.
                 If refPos Is mdePosRefSubst Then
@@ -55,7 +55,7 @@ Partial Public Class MdeBelegHelper
                     succeeded = False
                     Dim found As Decimal = 0
 
-                    For Each refPos As Renlarex.OfficeLine.Data.Entities.Main.MdePositionReferenz In mdePos.MdePosReferenzen
+                    For Each refPos As MdePositionReferenz In mdePos.MdePosReferenzen
                         ' Batches match case-insensitively, so Charge must not be Nothing on
                         ' either side.
                         Dim possibleRemovePositions As IList(Of Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefCh) = refPos.MdePosRefChargen.Where(Function(p) p.Charge.ToUpperInvariant = chargePosRef.Charge.ToUpperInvariant).ToList
@@ -138,7 +138,7 @@ Partial Public Class MdeBelegHelper
                 For Each snPosRef As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefSn In mdePosRefSubst.MdePosRefSeriennummern
                     succeeded = False
 
-                    For Each refPos As Renlarex.OfficeLine.Data.Entities.Main.MdePositionReferenz In mdePos.MdePosReferenzen
+                    For Each refPos As MdePositionReferenz In mdePos.MdePosReferenzen
                         ' Serial numbers carry no quantity here. The first case-insensitive
                         ' match is removed and reference amounts stay as they are.
                         Dim possibleRemovePositions As IList(Of Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefSn) = refPos.MdePosRefSeriennummern.Where(Function(p) p.Seriennummer.ToUpperInvariant = snPosRef.Seriennummer.ToUpperInvariant).ToList
@@ -166,7 +166,7 @@ Partial Public Class MdeBelegHelper
                     succeeded = False
                     Dim foundMengeBasis As Decimal = 0
 
-                    For Each refPos As Renlarex.OfficeLine.Data.Entities.Main.MdePositionReferenz In mdePos.MdePosReferenzen
+                    For Each refPos As MdePositionReferenz In mdePos.MdePosReferenzen
                         ' Pallet candidates share Versandeinheit and Belegjahr. An exact match
                         ' must also agree in StID, ReferenzStID and MengeBasis.
                         Dim possibleRemovePositions As IList(Of Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefPal) = refPos.MdePosRefPaletten.Where(Function(p) p.Versandeinheit = palPosRef.Versandeinheit AndAlso p.Belegjahr = palPosRef.Belegjahr).ToList
@@ -219,7 +219,7 @@ Partial Public Class MdeBelegHelper
 
             'Sollte es ein lagerartikel ohne chargen / versandeinheiten sein, die Menge verteilen
             If subMdeRefMenge < mdePosRefSubst.MengeBasis Then
-                For Each mdePosRef As Renlarex.OfficeLine.Data.Entities.Main.MdePositionReferenz In mdePos.MdePosReferenzen
+                For Each mdePosRef As MdePositionReferenz In mdePos.MdePosReferenzen
                     If subMdeRefMenge < mdePosRefSubst.MengeBasis Then
                         Dim subMenge As Decimal = Math.Min(mdePosRef.MengeBasis, (mdePosRefSubst.MengeBasis - subMdeRefMenge))
                         mdePosRef.MengeBasis -= subMenge

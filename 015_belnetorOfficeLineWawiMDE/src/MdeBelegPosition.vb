@@ -7,7 +7,6 @@ Imports Renlarex.OfficeLine.Wawi.BelegEngine
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Data
-Imports Renlarex.OfficeLine.Data.Entities
 
 Imports Renlarex.Core.Tools
 Imports Renlarex.OfficeLine.Shared

@@ -428,7 +428,7 @@ Partial Public Class MdeBuildAbfBelege
 
 End Class
 
-Partial Public Class MdeBuildBase
+Partial Public MustInherit Class MdeBuildBase
     Inherits MdeBuildBaseCore
 
     Private Const _modulname As String = "MdeBuildBase"

@@ -58,7 +58,7 @@ Partial Public Class MdeKommLagerFuellen
     Private _mdeQuellbelegarten As String
     Private _mdeQuellbelegeFilternZiellager As Boolean
 
-    Public Event MessageBox As EventHandler(Of MessageBoxEventArgs)
+    Public Event MessageBox As EventHandler(Of belnetor.OfficeLine.Integration.MessageBoxEventArgs)
     Public Event MeterInit As MeterInitEventHandler
     Public Event MeterRemove As MeterRemoveEventHandler
     Public Event MeterUpdate As MeterUpdateEventHandler

@@ -22,7 +22,7 @@ Public Class MdeKommLagerUmlagerungsBelege
     ''' The meter and status events are raised during each Execute step, so a caller can show
     ''' progress.
     ''' </summary>
-    Public Event MessageBox As EventHandler(Of MessageBoxEventArgs)
+    Public Event MessageBox As EventHandler(Of belnetor.OfficeLine.Integration.MessageBoxEventArgs)
     Public Event MeterInit(sender As Object, e As TaskMeterInitEventArgs)
     Public Event MeterRemove(sender As Object, e As EventArgs)
     Public Event MeterUpdate(sender As Object, e As TaskMeterUpdateEventArgs)

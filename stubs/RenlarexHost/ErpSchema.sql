@@ -3322,3 +3322,18 @@ ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NU
 GO
 ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
 GO
+-- 015 belnetor.OfficeLine.Wawi.MDE: the lines of a bill of resources as the MDE converter reads them
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD PositionVariante varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD MengeNks smallint NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD Umrechnungsfaktor decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD Lagermengeneinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD SollEinzelpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD PlatzID int NULL
+GO

@@ -23,7 +23,7 @@ Partial Public Class MdeBelegConverterPps
     Private _man As Mandant
     Private _belegjahr As Short
 
-    Public Event MessageBox As EventHandler(Of MessageBoxEventArgs)
+    Public Event MessageBox As EventHandler(Of belnetor.OfficeLine.Integration.MessageBoxEventArgs)
     Public Event MeterInit(ByVal sender As Object, ByVal e As Renlarex.OfficeLine.Engine.TaskMeterInitEventArgs)
     Public Event MeterRemove(ByVal sender As Object, ByVal e As EventArgs)
     Public Event MeterUpdate(ByVal sender As Object, ByVal e As Renlarex.OfficeLine.Engine.TaskMeterUpdateEventArgs)

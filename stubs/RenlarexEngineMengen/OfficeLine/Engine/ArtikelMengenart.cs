@@ -16,6 +16,11 @@ namespace Renlarex.OfficeLine.Engine
         VerpackungsMengeneinheit = 2,
         VK = VerpackungsMengeneinheit,
         VerpackungsMengeneinheitVK = 3,
-        VPVK = VerpackungsMengeneinheitVK
+        VPVK = VerpackungsMengeneinheitVK,
+        // names of the MDE position (015)
+        ArtikelMengenartBasis = Basismengeneinheit,
+        ArtikelMengenartLager = LagerMengeneinheit,
+        ArtikelMengenartVerkauf = VerpackungsMengeneinheit,
+        ArtikelMengenartVerpackungVK = VerpackungsMengeneinheitVK
     }
 }

@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host type Renlarex.OfficeLine.Pps.Ressourcenliste.RessourcenKopf: the head of an article's
-// bill of resources (production variant) in ELBELORPpsRessourcenKopf.
+// bill of resources (production variant) in ELBELORPpsRessourcenKopf, with its lines (Positionen).
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 
@@ -16,6 +16,7 @@ namespace Renlarex.OfficeLine.Pps.Ressourcenliste
         public string DimensionsText { get; private set; }
         public string ZeichnungsNummer { get; private set; }
         public string Memo { get; private set; }
+        public System.Collections.Generic.List<RessourcenPosition> Positionen { get; } = new System.Collections.Generic.List<RessourcenPosition>();
 
         /// <summary>Reads the variant of the article; false when there is none.</summary>
         public bool Init(Mandant man, string artikelnummer, string variante, int auspraegungsHandle)
@@ -37,8 +38,16 @@ namespace Renlarex.OfficeLine.Pps.Ressourcenliste
                 DimensionsText = r.GetString("DimText");
                 ZeichnungsNummer = r.GetString("Zeichnungsnummer");
                 Memo = r.GetString("Memo");
-                return true;
             }
+            Positionen.Clear();
+            var pc = man.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT * FROM ELBELORPpsRessourcenPositionen WHERE Mandant = @Mandant AND Artikelnummer = @Artikelnummer AND Variante = @Variante AND AuspraegungIDKopf = @AuspraegungID ORDER BY Position");
+            pc.AppendInParameter("Mandant", typeof(short), man.Id);
+            pc.AppendInParameter("Artikelnummer", typeof(string), artikelnummer);
+            pc.AppendInParameter("Variante", typeof(string), variante);
+            pc.AppendInParameter("AuspraegungID", typeof(int), auspraegungsHandle);
+            using (var r = pc.ExecuteReader())
+                while (r.Read()) Positionen.Add(RessourcenPosition.Read(r));
+            return true;
         }
     }
 }

@@ -72,6 +72,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
     {
         /// <summary>Releases the document (nothing is held open here).</summary>
         public void Dispose() { }
+        /// <summary>Progress and status of long document work (015 forwards them to its caller; the stand-in shows none).</summary>
+        public event System.EventHandler<TaskMeterInitEventArgs> MeterInit;
+        public event System.EventHandler<TaskMeterUpdateEventArgs> MeterUpdate;
+        public event System.EventHandler MeterRemove;
+        public event System.EventHandler<TaskStatusSetEventArgs> StatusSet;
+        public event System.EventHandler StatusReset;
         /// <summary>The document is edited through the data service (the host's private flag; 052 sets it by reflection).</summary>
         private bool _isDataService;
 
