@@ -122,7 +122,7 @@ Public Class BestandKorrektur
 
     Private Sub save(ByRef ok As Integer, ByRef failed As Integer)
         Dim rung As String = String.Format("MdeBeleg {0} Bestandskorrektur", MdeBeleg.MdeBelID)
-        Dim lagerJob As LagerJob = LagerHelper.GetNewLagerJob(Man, MdeBeleg.Belegdatum, MdeBeleg.Belegjahr, rung)
+        Dim lagerJob As LagerJob = belnetor.OfficeLine.Integration.LagerHelper.GetNewLagerJob(Man, MdeBeleg.Belegdatum, MdeBeleg.Belegjahr, rung)
 
         ' Withdrawals are added before receipts, so they are passed to SaveBuchungen in that
         ' order.
@@ -145,7 +145,7 @@ Public Class BestandKorrektur
                 Throw New Exception(lagerJob.Errors.GetDescriptionSummary)
             End If
 
-            LagerHelper.SaveBuchungen(Man, lagerJob, buchungsliste, Errors, TrotzWarnungSpeichern, ok, failed)
+            belnetor.OfficeLine.Integration.LagerHelper.SaveBuchungen(Man, lagerJob, buchungsliste, Errors, TrotzWarnungSpeichern, ok, failed)
 
             ' Pallet changes run, and the commit happens, only when every booking saved.
             If failed = 0 Then
@@ -173,10 +173,10 @@ Public Class BestandKorrektur
         End If
 
         Dim ah As ArtikelHelperOL = _artikelHelpers.GetArtikelHelper(artikel, auspraegungId)
-        Dim lagerposBestand As LagerPositionWithArtikel = LagerHelper.GetLagerPosBestand(Man, ah, platzId)
+        Dim lagerposBestand As LagerPositionWithArtikel = belnetor.OfficeLine.Integration.LagerHelper.GetLagerPosBestand(Man, ah, platzId)
 
         Dim lagerplatzBuhung As belnetorLagerplatzBuchung = Nothing
-        lagerplatzBuhung = LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerposBestand, LAGERBEWEGUNGSART_ENTNAHME, "", platzId, 0)
+        lagerplatzBuhung = belnetor.OfficeLine.Integration.LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerposBestand, LAGERBEWEGUNGSART_ENTNAHME, "", platzId, 0)
 
         prepareBestandEntnahmePaletten(lagerplatzBuhung)
     End Sub
@@ -308,7 +308,7 @@ Public Class BestandKorrektur
             lagerplatzBuhung.LagerPosition.Merge(lagerPosToEntn)
         Else
 
-            lagerplatzBuhung = LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerPosToEntn, LAGERBEWEGUNGSART_ENTNAHME, "", lagerPos.PlatzHandle, 0)
+            lagerplatzBuhung = belnetor.OfficeLine.Integration.LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerPosToEntn, LAGERBEWEGUNGSART_ENTNAHME, "", lagerPos.PlatzHandle, 0)
 
             buchungen.Add(lagerplatzBuhung)
 
@@ -335,7 +335,7 @@ Public Class BestandKorrektur
             lagerplatzBuhung.MengeLager += lagerPos.Menge
 
         Else
-            lagerplatzBuhung = LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerPos, LAGERBEWEGUNGSART_ZUGANG, "", 0, lagerPos.PlatzHandle)
+            lagerplatzBuhung = belnetor.OfficeLine.Integration.LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerPos, LAGERBEWEGUNGSART_ZUGANG, "", 0, lagerPos.PlatzHandle)
 
             buchungen.Add(lagerplatzBuhung)
         End If
@@ -493,7 +493,7 @@ Public Class BestandKorrektur
             If _cache.ContainsKey(key) Then
                 Return _cache.Item(key)
             Else
-                Dim lp As LagerPositionWithArtikel = LagerHelper.GetLagerPosBestand(man, artikelHelper, platzId)
+                Dim lp As LagerPositionWithArtikel = belnetor.OfficeLine.Integration.LagerHelper.GetLagerPosBestand(man, artikelHelper, platzId)
                 _cache.Add(key, lp)
                 Return _cache.Item(key)
             End If

@@ -42,6 +42,20 @@ End Class
 
 ''' <summary>A picking document of the picking manager.</summary>
 Public Interface IKomBeleg
+    ' the members the MDE picking release (015 MdeBuildKomm, MdeBuildLager, MdeBelegHelper) reads and sets
+    Property BelegKennzeichen As String
+    Property MdeBelegkennzeichen As String
+    Property Standardtext As String
+    Property Belegdatum As Date
+    ReadOnly Property Belegjahr As Short
+    ReadOnly Property BelID As Integer
+    Property Bearbeiter As String
+    Property A0Empfaenger As String
+    ReadOnly Property A0Matchcode As String
+    Property Bestellnummer As String
+    ReadOnly Property ResultPalette As IPalette
+    ReadOnly Property LagerJob As Renlarex.OfficeLine.Wawi.LagerEngine.LagerJob
+    ReadOnly Property Errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo
 End Interface
 
 Public Class KomBelegeCollectionBase

@@ -21,6 +21,28 @@ namespace Renlarex.OfficeLine.Engine
         ArtikelMengenartBasis = Basismengeneinheit,
         ArtikelMengenartLager = LagerMengeneinheit,
         ArtikelMengenartVerkauf = VerpackungsMengeneinheit,
-        ArtikelMengenartVerpackungVK = VerpackungsMengeneinheitVK
+        ArtikelMengenartVerpackungVK = VerpackungsMengeneinheitVK,
+        ArtikelMengenartBasismengenEinheit = Basismengeneinheit,
+        Basismenge = Basismengeneinheit,
+        Einzelmenge = Basismengeneinheit,
+        ArtikelMengenartLagermengenEinheit = LagerMengeneinheit,
+        Lagereinheit = LagerMengeneinheit,
+        Lagermenge = LagerMengeneinheit,
+        ArtikelMengenartHandelMengeneinheit = VerpackungsMengeneinheit,
+        ArtikelMengenartHandelsMenge = VerpackungsMengeneinheit,
+        Handelsmengeneinheit = VerpackungsMengeneinheit,
+        Handelsmenge = VerpackungsMengeneinheit,
+        Handel = VerpackungsMengeneinheit,
+        Handels = VerpackungsMengeneinheit,
+        Auslieferung = VerpackungsMengeneinheit,
+        ArtikelMengenartVerkaufsverpackungsEinheit = VerpackungsMengeneinheitVK,
+        ArtikelMengenartVerpackungsMenge = VerpackungsMengeneinheitVK,
+        Verkaufsverpackungsmengeneinheit = VerpackungsMengeneinheitVK,
+        Verpackungsmenge = VerpackungsMengeneinheitVK,
+        Verpackung = VerpackungsMengeneinheitVK,
+        Verpackungs = VerpackungsMengeneinheitVK,
+        // the packing levels an MDE position is read in (MdeBeleg): single packing, double packing
+        Einzelverpackung = LagerMengeneinheit,
+        Doppelverpackung = VerpackungsMengeneinheit
     }
 }
