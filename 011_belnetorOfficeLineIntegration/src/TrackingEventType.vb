@@ -25,4 +25,9 @@ Public Enum TrackingEventType As Int16
     TransferPositionAsPalPos
     TransferReferenceAsPallet
     DummyManager
+    ' names of the MDE release (015)
+    tetMDE = Mde
+    Rueckmeldung = Produktion
+    Einlagerung = Lager
+    MdeInventurZaehllistePalette = Inventur
 End Enum

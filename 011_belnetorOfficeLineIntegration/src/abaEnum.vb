@@ -49,6 +49,9 @@ Public Class abaEnum
         Undefined = UNBEKANNT
         Ungeprueft = UNBEPROBT
         SONDERFREIGABE = 4
+        ''' <summary>Names of the MDE release (015): no release yet, awaiting the batch release.</summary>
+        KeineFreigabe = UNBEKANNT
+        Chargenfreigabe = UNBEPROBT
     End Enum
 
     ''' <summary>Which weight of a pallet a value is.</summary>

@@ -51,17 +51,17 @@ Partial Public Class MdeBelegHelper
             ' Chargen prüfen
             If mdePosRefSubst.MdePosRefChargen.Any Then
 
-                For Each chargePosRef As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefCh In mdePosRefSubst.MdePosRefChargen
+                For Each chargePosRef As MdePositionRefCh In mdePosRefSubst.MdePosRefChargen
                     succeeded = False
                     Dim found As Decimal = 0
 
                     For Each refPos As MdePositionReferenz In mdePos.MdePosReferenzen
                         ' Batches match case-insensitively, so Charge must not be Nothing on
                         ' either side.
-                        Dim possibleRemovePositions As IList(Of Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefCh) = refPos.MdePosRefChargen.Where(Function(p) p.Charge.ToUpperInvariant = chargePosRef.Charge.ToUpperInvariant).ToList
+                        Dim possibleRemovePositions As IList(Of MdePositionRefCh) = refPos.MdePosRefChargen.Where(Function(p) p.Charge.ToUpperInvariant = chargePosRef.Charge.ToUpperInvariant).ToList
                         ' An entry with exactly the same quantity is preferred and removed
                         ' whole, without splitting.
-                        Dim entryToRemove As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefCh = possibleRemovePositions.Where(Function(p) p.Menge = chargePosRef.Menge).FirstOrDefault
+                        Dim entryToRemove As MdePositionRefCh = possibleRemovePositions.Where(Function(p) p.Menge = chargePosRef.Menge).FirstOrDefault
                         If entryToRemove IsNot Nothing Then
                             refPos.MdePosRefChargen.Remove(entryToRemove)
                             refPos.MengeBasis -= entryToRemove.Menge
@@ -70,7 +70,7 @@ Partial Public Class MdeBelegHelper
                             succeeded = True
                             Exit For
                         Else
-                            For Each chargenEintrag As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefCh In possibleRemovePositions
+                            For Each chargenEintrag As MdePositionRefCh In possibleRemovePositions
                                 ' toRem is the amount still missing for this batch. Example: 7
                                 ' to take back from entries of 4 and 5. The first is emptied
                                 ' (found 4), then 3 comes off the second, which keeps 2.
@@ -112,7 +112,7 @@ Partial Public Class MdeBelegHelper
                             ' enumerated.
                             If found > 0 Then
                                 If possibleRemovePositions.Any(Function(p) p.Menge = 0) Then
-                                    For Each chargenEintrag As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefCh In possibleRemovePositions.Where(Function(p) p.Menge = 0).ToList
+                                    For Each chargenEintrag As MdePositionRefCh In possibleRemovePositions.Where(Function(p) p.Menge = 0).ToList
 
                                         refPos.MdePosRefChargen.Remove(chargenEintrag)
                                     Next
@@ -135,14 +135,14 @@ Partial Public Class MdeBelegHelper
             ' Serialnummern prüfen
             If mdePosRefSubst.MdePosRefSeriennummern.Any Then
 
-                For Each snPosRef As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefSn In mdePosRefSubst.MdePosRefSeriennummern
+                For Each snPosRef As MdePositionRefSn In mdePosRefSubst.MdePosRefSeriennummern
                     succeeded = False
 
                     For Each refPos As MdePositionReferenz In mdePos.MdePosReferenzen
                         ' Serial numbers carry no quantity here. The first case-insensitive
                         ' match is removed and reference amounts stay as they are.
-                        Dim possibleRemovePositions As IList(Of Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefSn) = refPos.MdePosRefSeriennummern.Where(Function(p) p.Seriennummer.ToUpperInvariant = snPosRef.Seriennummer.ToUpperInvariant).ToList
-                        Dim entryToRemove As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefSn = possibleRemovePositions.FirstOrDefault
+                        Dim possibleRemovePositions As IList(Of MdePositionRefSn) = refPos.MdePosRefSeriennummern.Where(Function(p) p.Seriennummer.ToUpperInvariant = snPosRef.Seriennummer.ToUpperInvariant).ToList
+                        Dim entryToRemove As MdePositionRefSn = possibleRemovePositions.FirstOrDefault
 
                         If entryToRemove IsNot Nothing Then
                             refPos.MdePosRefSeriennummern.Remove(entryToRemove)
@@ -162,21 +162,21 @@ Partial Public Class MdeBelegHelper
             ' Versandeinheiten prüfen
             If mdePosRefSubst.MdePosRefPaletten.Any Then
 
-                For Each palPosRef As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefPal In mdePosRefSubst.MdePosRefPaletten
+                For Each palPosRef As MdePositionRefPal In mdePosRefSubst.MdePosRefPaletten
                     succeeded = False
                     Dim foundMengeBasis As Decimal = 0
 
                     For Each refPos As MdePositionReferenz In mdePos.MdePosReferenzen
                         ' Pallet candidates share Versandeinheit and Belegjahr. An exact match
                         ' must also agree in StID, ReferenzStID and MengeBasis.
-                        Dim possibleRemovePositions As IList(Of Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefPal) = refPos.MdePosRefPaletten.Where(Function(p) p.Versandeinheit = palPosRef.Versandeinheit AndAlso p.Belegjahr = palPosRef.Belegjahr).ToList
-                        Dim entryToRemove As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefPal = possibleRemovePositions.Where(Function(p) p.Versandeinheit = palPosRef.Versandeinheit AndAlso p.Belegjahr = palPosRef.Belegjahr AndAlso p.StID = palPosRef.StID AndAlso p.ReferenzStID = palPosRef.ReferenzStID AndAlso p.MengeBasis = palPosRef.MengeBasis).FirstOrDefault
+                        Dim possibleRemovePositions As IList(Of MdePositionRefPal) = refPos.MdePosRefPaletten.Where(Function(p) p.Versandeinheit = palPosRef.Versandeinheit AndAlso p.Belegjahr = palPosRef.Belegjahr).ToList
+                        Dim entryToRemove As MdePositionRefPal = possibleRemovePositions.Where(Function(p) p.Versandeinheit = palPosRef.Versandeinheit AndAlso p.Belegjahr = palPosRef.Belegjahr AndAlso p.StID = palPosRef.StID AndAlso p.ReferenzStID = palPosRef.ReferenzStID AndAlso p.MengeBasis = palPosRef.MengeBasis).FirstOrDefault
                         If entryToRemove IsNot Nothing Then
                             refPos.MdePosRefPaletten.Remove(entryToRemove)
                             succeeded = True
                             Exit For
                         Else
-                            For Each palPosEintrag As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefPal In possibleRemovePositions
+                            For Each palPosEintrag As MdePositionRefPal In possibleRemovePositions
 
                                 ' palMenge is the base quantity still missing for this
                                 ' shipping unit.
@@ -202,7 +202,7 @@ Partial Public Class MdeBelegHelper
 
                             If foundMengeBasis > 0 Then
                                 If possibleRemovePositions.Any(Function(p) p.MengeBasis = 0) Then
-                                    For Each palPosEintrag As Renlarex.OfficeLine.Data.Entities.Main.MdePositionRefPal In possibleRemovePositions.Where(Function(p) p.MengeBasis = 0).ToList
+                                    For Each palPosEintrag As MdePositionRefPal In possibleRemovePositions.Where(Function(p) p.MengeBasis = 0).ToList
                                         refPos.MdePosRefPaletten.Remove(palPosEintrag)
                                     Next
                                 End If

@@ -21,7 +21,11 @@ namespace belnetor.Sage100.Wawi.Mde
     {
         FreigabemengenVorgangsstatistik = 0,
         FreigabemengenKomplettenBeleg = 1,
-        FreigabemengenQuellbelegart = 2
+        FreigabemengenQuellbelegart = 2,
+        // names of the VB MDE release (015): stock from the process statistics, the whole quantity, less the follow-up documents
+        BelnetorLagerbestand = FreigabemengenVorgangsstatistik,
+        Artikelmenge_Beleg = FreigabemengenKomplettenBeleg,
+        Posmenge_MengeFreigabe = FreigabemengenQuellbelegart
 
     }
 

@@ -84,5 +84,16 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         KapaVormerkung = Verkauf,
         // the order confirmation of the sales entry (128 checks holidays only for it)
         Auftragsbestaetigung = 4020,
+        // names of the MDE release (015); PPS_Fertigungsauftrag: a production order as source of MDE documents
+        AuftragserfassungVK = Verkauf,
+        Vertrieb = Verkauf,
+        Kunde = Verkauf,
+        Lieferung = Verkauf,
+        Beschaffung = Einkauf,
+        BestellerfassungEK = Einkauf,
+        EK_Bestellung = Einkauf,
+        ErfVonBeschaffung = Einkauf,
+        Lieferant = Einkauf,
+        PPS_Fertigungsauftrag = 4600
     }
 }

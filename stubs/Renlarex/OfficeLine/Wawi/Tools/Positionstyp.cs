@@ -68,6 +68,12 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Stücklistenartikel = Stkl,
         Variantenartikel = Artikel,
         // name of the price entry (058): a text article line, kept apart from Artikel as its filter lists both
-        Textait = 29
+        Textait = 29,
+        // names of the MDE release (015)
+        Normalposition = Artikel,
+        Position = Artikel,
+        WareArtikelposition = Artikel,
+        Textlinie = Textinformation,
+        Vorposition = Vorlauf
     }
 }

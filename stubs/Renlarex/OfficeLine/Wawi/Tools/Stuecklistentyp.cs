@@ -42,6 +42,25 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // a sub-group of a document's parts list, holding its own lines (128)
         Untergruppe = 9,
         // name of the price entry (057): a line whose article is a trade kit, its components priced one by one
-        Stuecklistenartikel = Handelstückliste
+        Stuecklistenartikel = Handelstückliste,
+        // names of the MDE release (015): main (HSL) and phantom (PSL) lists stay distinct, as its switches list both
+        Kein = Keine,
+        None = Keine,
+        Unbekannt = Keine,
+        Normalartikel = Keine,
+        Standard = Keine,
+        HauptStueckliste = Stueckliste,
+        HSL = Stueckliste,
+        hauptbaugruppe = Stueckliste,
+        Baukastenartikel = Stueckliste,
+        PhantomStueckliste = Makrostückliste,
+        PSL = Makrostückliste,
+        pseudo = Makrostückliste,
+        Typ2 = Makrostückliste,
+        Parent = Handelstückliste,
+        Handelsstuecklistenartikel = Handelstückliste,
+        Verkaufsstueckliste = Handelstückliste,
+        VertriebStuecklistenkopf = Handelstückliste,
+        NetDirektStueckliste = Handelstückliste
     }
 }
