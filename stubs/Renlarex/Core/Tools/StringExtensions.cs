@@ -23,6 +23,9 @@ namespace Renlarex.Core.Tools
             return value.Length <= length ? value : value.Substring(0, Math.Max(0, length));
         }
 
+        /// <summary>Null for a null, empty or blank text, else the text (089).</summary>
+        public static string AsNullIfEmptyOrWhiteSpace(this string value) => string.IsNullOrWhiteSpace(value) ? null : value;
+
         public static string Base64Encode(this string value) => Convert.ToBase64String(Encoding.UTF8.GetBytes(value));
 
         public static string Base64Decode(this string value) => Encoding.UTF8.GetString(Convert.FromBase64String(value));
@@ -30,8 +33,10 @@ namespace Renlarex.Core.Tools
         public static bool Contains(this IEnumerable<string> values, string value, StringComparison comparison) =>
             values != null && values.Any(v => string.Equals(v, value, comparison));
 
-        /// <summary>Every occurrence of <paramref name="oldValue"/> replaced by <paramref name="newValue"/> (unchanged for an empty old value).</summary>
-        public static string CustomReplace(this string value, string oldValue, string newValue)
+        /// <summary>Every occurrence of <paramref name="oldValue"/> replaced by <paramref name="newValue"/> (unchanged for an empty old value).
+        /// The replacement comes first, the text to find second, as every caller has it (placeholders "$QUERY$", "[Charge]",
+        /// "$&amp;$" filled, prefixes removed with "").</summary>
+        public static string CustomReplace(this string value, string newValue, string oldValue)
         {
             if (string.IsNullOrEmpty(value) || string.IsNullOrEmpty(oldValue)) return value;
             return value.Replace(oldValue, newValue ?? string.Empty);
