@@ -13,6 +13,8 @@ namespace Renlarex.Core.MultiUser
         Shared = 2,
         Wait = 3,
         NoWait = 4,
+        // the name the MDE release (015) uses
+        DontWait = NoWait,
         UseIt = 5,
         NonBlocking = NoWait,
         Write = Exclusive,

@@ -14,7 +14,9 @@ namespace Renlarex.OfficeLine.Shared
         Failure = 3,
         ApplicationStateSeverityCritical = Failure,
         // a failure that stops the process (102)
-        Stop = Failure
+        Stop = Failure,
+        // the name the MDE release (015) uses
+        Critical = Failure
     }
 
     public class ApplicationStateInfoItem
