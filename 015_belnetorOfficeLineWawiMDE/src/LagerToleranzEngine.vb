@@ -457,7 +457,7 @@ Public Class LagerToleranzEngine
                 Dim vePosKey As VersandeinheitPosKey = lagerPosPaletteBedarfPair.Key
                 ' The first receipt quantity of the pallet may be Nothing. The factor check then
                 ' treats the pallet factor as 0.
-                Dim initialMengeBuchung As Decimal? = PalettenIntegrationFactory.RvbPalettenTrackingDataGetFirstZugangMenge(_man, vePosKey.Versandeinheit, vePosKey.Belegjahr, vePosKey.StId)
+                Dim initialMengeBuchung As Decimal? = PalettenIntegrationFactory.RenrozoPalettenTrackingDataGetFirstZugangMenge(_man, vePosKey.Versandeinheit, vePosKey.Belegjahr, vePosKey.StId)
 
                 If _initialMengePalettenPos.ContainsKey(vePosKey) Then
                     Dim sum As Decimal? = _initialMengePalettenPos(vePosKey)
