@@ -49,6 +49,9 @@ Public Class abaEnum
         Undefined = UNBEKANNT
         Ungeprueft = UNBEPROBT
         SONDERFREIGABE = 4
+        ''' <summary>Names of the MDE release (015): no release yet, awaiting the batch release.</summary>
+        KeineFreigabe = UNBEKANNT
+        Chargenfreigabe = UNBEPROBT
     End Enum
 
     ''' <summary>Which weight of a pallet a value is.</summary>
@@ -72,6 +75,15 @@ Public Class abaEnum
     Public Enum Lagenangaben
         AnzahlLagen = 0
         AnzahlIEKartonProLage = 1
+    End Enum
+
+    ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name; 015, 018,
+    ''' 019 name them here).</summary>
+    Public Enum abaGarritixListId
+        RueckverfolgbarkeitPaletteVerarbeitet = 1
+        PalettenStammdatenSave = 2
+        garritixRueckverfolgbarkeitChargenpositionSaveBefore = 3
+        garritixRueckverfolgbarkeitAnalyseWareneingangsmenge = 4
     End Enum
 
 End Class

@@ -3334,4 +3334,18 @@ GO
 ALTER TABLE dalnoViaWareneinsatz ADD AuspraegungID int NULL
 GO
 ALTER TABLE dalnoViaWareneinsatz ADD WEAuspraegungID int NULL
+-- 015 belnetor.OfficeLine.Wawi.MDE: the lines of a bill of resources as the MDE converter reads them
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD PositionVariante varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD Matchcode varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD MengeNks smallint NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD Umrechnungsfaktor decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD Lagermengeneinheit varchar(255) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD SollEinzelpreis decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORPpsRessourcenPositionen ADD PlatzID int NULL
 GO

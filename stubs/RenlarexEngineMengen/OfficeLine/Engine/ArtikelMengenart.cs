@@ -16,6 +16,33 @@ namespace Renlarex.OfficeLine.Engine
         VerpackungsMengeneinheit = 2,
         VK = VerpackungsMengeneinheit,
         VerpackungsMengeneinheitVK = 3,
-        VPVK = VerpackungsMengeneinheitVK
+        VPVK = VerpackungsMengeneinheitVK,
+        // names of the MDE position (015)
+        ArtikelMengenartBasis = Basismengeneinheit,
+        ArtikelMengenartLager = LagerMengeneinheit,
+        ArtikelMengenartVerkauf = VerpackungsMengeneinheit,
+        ArtikelMengenartVerpackungVK = VerpackungsMengeneinheitVK,
+        ArtikelMengenartBasismengenEinheit = Basismengeneinheit,
+        Basismenge = Basismengeneinheit,
+        Einzelmenge = Basismengeneinheit,
+        ArtikelMengenartLagermengenEinheit = LagerMengeneinheit,
+        Lagereinheit = LagerMengeneinheit,
+        Lagermenge = LagerMengeneinheit,
+        ArtikelMengenartHandelMengeneinheit = VerpackungsMengeneinheit,
+        ArtikelMengenartHandelsMenge = VerpackungsMengeneinheit,
+        Handelsmengeneinheit = VerpackungsMengeneinheit,
+        Handelsmenge = VerpackungsMengeneinheit,
+        Handel = VerpackungsMengeneinheit,
+        Handels = VerpackungsMengeneinheit,
+        Auslieferung = VerpackungsMengeneinheit,
+        ArtikelMengenartVerkaufsverpackungsEinheit = VerpackungsMengeneinheitVK,
+        ArtikelMengenartVerpackungsMenge = VerpackungsMengeneinheitVK,
+        Verkaufsverpackungsmengeneinheit = VerpackungsMengeneinheitVK,
+        Verpackungsmenge = VerpackungsMengeneinheitVK,
+        Verpackung = VerpackungsMengeneinheitVK,
+        Verpackungs = VerpackungsMengeneinheitVK,
+        // the packing levels an MDE position is read in (MdeBeleg): single packing, double packing
+        Einzelverpackung = LagerMengeneinheit,
+        Doppelverpackung = VerpackungsMengeneinheit
     }
 }

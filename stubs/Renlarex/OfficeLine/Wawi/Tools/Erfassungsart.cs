@@ -89,5 +89,14 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Bestellen = Einkauf,
         Lieferung = Verkauf,
         Kunde = Verkauf,
+        // names of the MDE release (015); PPS_Fertigungsauftrag: a production order as source of MDE documents
+        AuftragserfassungVK = Verkauf,
+        Vertrieb = Verkauf,
+        Beschaffung = Einkauf,
+        BestellerfassungEK = Einkauf,
+        EK_Bestellung = Einkauf,
+        ErfVonBeschaffung = Einkauf,
+        Lieferant = Einkauf,
+        PPS_Fertigungsauftrag = 4600
     }
 }

@@ -70,6 +70,12 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // name of the price entry (058): a text article line, kept apart from Artikel as its filter lists both
         Textait = 29,
         // name of the batch handlers (018)
-        abaEnumPositionsTypArtikel = Artikel
+        abaEnumPositionsTypArtikel = Artikel,
+        // names of the MDE release (015)
+        Normalposition = Artikel,
+        Position = Artikel,
+        WareArtikelposition = Artikel,
+        Textlinie = Textinformation,
+        Vorposition = Vorlauf
     }
 }
