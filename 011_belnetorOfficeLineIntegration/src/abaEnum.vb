@@ -49,6 +49,32 @@ Public Class abaEnum
         Undefined = UNBEKANNT
         Ungeprueft = UNBEPROBT
         SONDERFREIGABE = 4
+        ''' <summary>Names of 173: batch/pallet states of other versions; the scrapped batch counts as released.</summary>
+        CHARGE_FREIGEGEBEN = FREIGEGEBEN
+        CHARGE_GESPERRT = GESPERRT
+        SPERRE = GESPERRT
+        Gesperrter_Bestand = GESPERRT
+        Freigegebener_Bestand = FREIGEGEBEN
+        Fuer_Weiterverarbeitung_zugelassen = FREIGEGEBEN
+        WA_FREIGEGEBEN = FREIGEGEBEN
+        Freigeschaltet = FREIGEGEBEN
+        SONDERFREIGEGEBEN = SONDERFREIGABE
+        STORNIERT = SONDERFREIGABE
+        UNGEPRÜFT = UNBEPROBT
+        Automatik = UNBEKANNT
+        AutomatikGesperrt = UNBEPROBT
+        CHARGE_VERSCHROTTET_ZW_REJ = 5
+    End Enum
+
+    ''' <summary>Customizing lists the suite fires by name (RueckverfolgbarkeitGarritixHelper.GetDefinitionListname, 131):
+    ''' the names of 151 and 173.</summary>
+    Public Enum abaGarritixListId
+        RueckverfolgbarkeitPaletteVerarbeitet = 1
+        Charge_CreateItemChargeCreate = 2
+        Charge_CreateItem_ChargeCheck = 3
+        Charge_CreateItem_ChargeSaved = 4
+        CommonChargenEvaluation_ = 5
+        RVB_ChargenMHDErmittlung = 6
     End Enum
 
     ''' <summary>Which weight of a pallet a value is.</summary>

@@ -7,6 +7,26 @@ Namespace Global.obvetorEnum
         olCurrency = 5
         olDateTime = 8
         olString = 10
+        ''' <summary>Names of 173 (several versions); yes/no, integer and long are numbered as VB's VarType.</summary>
+        olBoolean = 11
+        olInteger = 2
+        olLong = 3
+        olDecimal = olCurrency
+        Zahl = olCurrency
+        JaNein = olBoolean
+        ganze_Zahl = olInteger
+        Gross_ganze_Zahl = olLong
+        Text = olString
+        [Char] = olString
+        [String] = olString
+        TYPE_TEXT_75 = olString
+        elTypText = olString
+        olUserTypeText = olString
+        [Date] = olDateTime
+        Datum = olDateTime
+        TYPE_DATE = olDateTime
+        elTypDatum = olDateTime
+        olUserTypeDate = olDateTime
     End Enum
 
     ''' <summary>SQL Server column types (values as in systypes.xtype); sqlElbelorBoolean is the ERP's smallint flag (-1/0).</summary>
@@ -33,6 +53,11 @@ Namespace Global.obvetorEnum
         SqlChar = 175
         SqlNVarchar = 231
         SqlNChar = 239
+        ''' <summary>Names of 173.</summary>
+        sqlFloat = SqlReal53
+        Numeric = SqlNumeric
+        Text = SqlText
+        DateTime = SqlDatetime
     End Enum
 
 End Namespace

@@ -31,6 +31,8 @@ Imports Renlarex.OfficeLine.Wawi.Verleihung
 ''' Mandant whose Id limits the queries.
 ''' </summary>
 Public Class BasicFunctions
+    ' the helpers of 011 (LogError, ConvertPropertyValueToSql ...) that callers (173) reach through this class
+    Inherits belnetor.OfficeLine.Integration.BasicFunctions
 
 #Region "Declarations"
 

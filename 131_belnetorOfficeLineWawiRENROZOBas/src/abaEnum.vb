@@ -17,6 +17,11 @@ Public Class abaEnum
         FR_PPS_CHARGE = SECURITY_APP_CHARGEN
         FR_PPS_PALETTE_ETIK = SECURITY_APP_PALETTEN_ETIKETTIERUNG
         FR_SERIENNUMMER_ERF_ABSCHLUSS = SECURITY_APP_SERIENNUMMERN
+        ' names of 173
+        CHARGEN = SECURITY_APP_CHARGEN
+        OL_CHARGE = SECURITY_APP_CHARGEN
+        wawiChargen = SECURITY_APP_CHARGEN
+        Paletten = SECURITY_APP_PALETTEN
     End Enum
 
     Public Enum abaETIKETT_TYPEN As Short
@@ -24,10 +29,6 @@ Public Class abaEnum
         ChargenEti = 1
     End Enum
 
-    ''' <summary>Customizing lists the suite fires by name (RueckverfolgbarkeitGarritixHelper.GetDefinitionListname).</summary>
-    Public Enum abaGarritixListId
-        RueckverfolgbarkeitPaletteVerarbeitet = 1
-    End Enum
 
     ' production variants (property) and the production-order table of each
     Public Const VAR_PROD_KEINE_PPS As String = "KEINE"

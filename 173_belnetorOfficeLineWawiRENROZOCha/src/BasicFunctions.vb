@@ -50,7 +50,7 @@ Public Class BasicFunctions
 
         Dim clause As String = "(Mandant = " & CStr(man.Id) & ")"
         clause &= " AND (Artikelnummer = " & ToSqlString(artikel) & ")"
-        Dim result As Boolean = ToBoolean(man.MainDevice.Lookup.GetValue("USER_IstChargeOhneMHD", "ELBELORArtikel", clause))
+        Dim result As Boolean = ConversionHelper.ToBoolean(man.MainDevice.Lookup.GetValue("USER_IstChargeOhneMHD", "ELBELORArtikel", clause))
 
         Return result
     End Function
@@ -78,7 +78,7 @@ Public Class BasicFunctions
         clause.AppendFormat(" AND AuspraegungID = {0}", auspraegungId)
         clause.AppendFormat(" AND Charge = {0}", ToSqlString(charge))
 
-        Return ToInt16(man.MainDevice.GenericConnection.Lookup.GetValue("abaFreigabeStatus", _
+        Return ConversionHelper.ToInt16(man.MainDevice.GenericConnection.Lookup.GetValue("abaFreigabeStatus", _
                                                                         "ELBELORChargen", _
                                                                         clause.ToString))
     End Function
@@ -347,7 +347,7 @@ Public Class BasicFunctions
         End If
 
         ' Without a document-type row, the default 0 is converted to the enum value.
-        Return ToInt16(man.MainDevice.Lookup.GetValue("USER_ChargenAnalysen", _
+        Return ConversionHelper.ToInt16(man.MainDevice.Lookup.GetValue("USER_ChargenAnalysen", _
                                                       tabelle, _
                                                       GetBelegartClause(kennzeichen).ToString, 0))
     End Function
@@ -379,7 +379,7 @@ Public Class BasicFunctions
             tableName = "USER_MitChargenAnalysenVK"
         End If
 
-        result = ToBoolean(man.MainDevice.Lookup.GetValue(tableName, _
+        result = ConversionHelper.ToBoolean(man.MainDevice.Lookup.GetValue(tableName, _
                                                           "ELBELORArtikel", _
                                                           clause))
         Return result
@@ -419,7 +419,7 @@ Public Class BasicFunctions
         End If
 
 
-        Return ToBoolean(man.MainDevice.Lookup.GetValue("USER_MitChargenAnalysenKto", _
+        Return ConversionHelper.ToBoolean(man.MainDevice.Lookup.GetValue("USER_MitChargenAnalysenKto", _
                                                         tabelle, _
                                                         GetBelegartClause(kennzeichen).ToString, 0))
     End Function
@@ -445,7 +445,7 @@ Public Class BasicFunctions
             Return False
         End If
 
-        Return ToBoolean(man.MainDevice.Lookup.GetValue("USER_MitQSPruefProtokoll", _
+        Return ConversionHelper.ToBoolean(man.MainDevice.Lookup.GetValue("USER_MitQSPruefProtokoll", _
                                                         "KHKEKBelegarten", _
                                                         GetBelegartClause(kennzeichen).ToString, 0))
     End Function
@@ -479,7 +479,7 @@ Public Class BasicFunctions
             Return False
         End If
 
-        Return ToBoolean(man.MainDevice.Lookup.GetValue("USER_MitChargenDialog", _
+        Return ConversionHelper.ToBoolean(man.MainDevice.Lookup.GetValue("USER_MitChargenDialog", _
                                                    modus, _
                                                    GetBelegartClause(kennzeichen).ToString, 0))
     End Function
@@ -503,7 +503,7 @@ Public Class BasicFunctions
                               merkmalId.ToString(CultureInfo.InvariantCulture))
 
         ' If the attribute is not found, its type defaults to olUserType.String.
-        Return ToInt16(man.MainDevice.Lookup.GetValue("Type", _
+        Return ConversionHelper.ToInt16(man.MainDevice.Lookup.GetValue("Type", _
                                                       "abaAnalysenMerkmale", _
                                                       exprSQL.ToString, _
                                                       olUserType.String))
@@ -528,7 +528,7 @@ Public Class BasicFunctions
                               man.Id, _
                               merkmalId.ToString(CultureInfo.InvariantCulture))
 
-        Return ToInt16(man.MainDevice.Lookup.GetValue("Nks", _
+        Return ConversionHelper.ToInt16(man.MainDevice.Lookup.GetValue("Nks", _
                                                       "abaAnalysenMerkmale", _
                                                       exprSQL.ToString))
 
@@ -604,7 +604,7 @@ Public Class BasicFunctions
             Using data As Renlarex.OfficeLine.Data.IGenericReader = man.MainDevice.GenericConnection.ExecuteReader(exprSQL.ToString)
                 If data.Read Then
                     ' The minimum length is returned, as the summary says.
-                    Return ToInt32(data.GetValue("ColumnLengthMin"))
+                    Return ConversionHelper.ToInt32(data.GetValue("ColumnLengthMin"))
                 Else
                     Return 0
                 End If
@@ -735,7 +735,7 @@ Public Class BasicFunctions
         ' Pruefen ob QS-Pruefung aktiv
         Dim exprSQL As String = String.Format("Mandant = {0} AND Artikelnummer = {1}", _
                                               man.Id.ToString, ToSqlString(belegPosition.Artikelnummer))
-        Dim hasQSPruefung As Boolean = ToBoolean(man.MainDevice.GenericConnection.Lookup.GetValue("USER_MitQSPruefung", "ELBELORArtikel WITH (ReadUnCommitted)", exprSQL))
+        Dim hasQSPruefung As Boolean = ConversionHelper.ToBoolean(man.MainDevice.GenericConnection.Lookup.GetValue("USER_MitQSPruefung", "ELBELORArtikel WITH (ReadUnCommitted)", exprSQL))
 
         If Not hasQSPruefung Then
             Exit Sub
@@ -764,8 +764,8 @@ Public Class BasicFunctions
                                                              belegPosition.AuspraegungsHandle, _
                                                              itemC.Charge, _
                                                              False, _
-                                                             ToInt32(sperrgrundQS), _
-                                                             belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.SperrgrundBezeichnung(man, ToInt32(sperrgrundQS)), _
+                                                             ConversionHelper.ToInt32(sperrgrundQS), _
+                                                             belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.SperrgrundBezeichnung(man, ConversionHelper.ToInt32(sperrgrundQS)), _
                                                              "", _
                                                              "", False, False, False, False, False, _
                                                              0, _
@@ -829,7 +829,7 @@ Public Class BasicFunctions
 
                 Case 3
                     artikel = Expression.Parse(ArtCharge, 1, "::")
-                    auspraegungId = ToInt32(Expression.Parse(ArtCharge, 2, "::"))
+                    auspraegungId = ConversionHelper.ToInt32(Expression.Parse(ArtCharge, 2, "::"))
                     charge = Expression.Parse(ArtCharge, 3, "::")
 
                 Case Else
@@ -911,7 +911,7 @@ Public Class BasicFunctions
         End If
 
         ' Deaktiviert ends the sub before any account or batch is read.
-        Dim active As FreigabeStatusPelriroOpKlaerung = ToInt16(man.PropertyManager.GetValue(250203896))
+        Dim active As FreigabeStatusPelriroOpKlaerung = ConversionHelper.ToInt16(man.PropertyManager.GetValue(250203896))
 
         If active = FreigabeStatusPelriroOpKlaerung.Deaktiviert Then
             'Automatismus ist deaktiviert
@@ -927,7 +927,7 @@ Public Class BasicFunctions
             Exit Sub
         End If
 
-        Dim setFreigabeStatus As Boolean = ToBoolean(kontokorrent.UserDefinedFields("USER_CheckFreigabeStatusChFuerStatusOP").Value)
+        Dim setFreigabeStatus As Boolean = ConversionHelper.ToBoolean(kontokorrent.UserDefinedFields("USER_CheckFreigabeStatusChFuerStatusOP").Value)
 
         If Not setFreigabeStatus Then
             Exit Sub
@@ -942,7 +942,7 @@ Public Class BasicFunctions
             ' Zerlegen
             Dim parts As String() = itemC.Split(sep, StringSplitOptions.RemoveEmptyEntries)
 
-            Dim currentFreigabeStatus As abaFREIGABE_STATUS = GetFreigabeStatusCharge(man, ConversionHelper.ToString(parts(0)), ToInt32(parts(1)), ConversionHelper.ToString(parts(2)))
+            Dim currentFreigabeStatus As abaFREIGABE_STATUS = GetFreigabeStatusCharge(man, ConversionHelper.ToString(parts(0)), ConversionHelper.ToInt32(parts(1)), ConversionHelper.ToString(parts(2)))
 
             Select Case active
                 Case FreigabeStatusPelriroOpKlaerung.Freigeschaltet
@@ -1014,7 +1014,7 @@ Public Class BasicFunctions
                                                   ByVal charge As String)
         ' The reverse mode is a separate setting from the flagging mode. The memo text below is
         ' read from the same setting in both subs, which the REPLACE relies on.
-        Dim active As FreigabeStatusPelriroOpKlaerungReverse = ToInt16(man.PropertyManager.GetValue(250203897))
+        Dim active As FreigabeStatusPelriroOpKlaerungReverse = ConversionHelper.ToInt16(man.PropertyManager.GetValue(250203897))
         If active = FreigabeStatusPelriroOpKlaerungReverse.Deaktiviert Then
             'Automatismus ist deaktiviert
             Exit Sub
@@ -1031,7 +1031,7 @@ Public Class BasicFunctions
 
         For Each itemC As String In gefundeneChargen
             Dim parts As String() = itemC.Split(sep, StringSplitOptions.RemoveEmptyEntries)
-            Dim currentFreigabeStatus As abaFREIGABE_STATUS = GetFreigabeStatusCharge(man, ConversionHelper.ToString(parts(0)), ToInt32(parts(1)), ConversionHelper.ToString(parts(2)))
+            Dim currentFreigabeStatus As abaFREIGABE_STATUS = GetFreigabeStatusCharge(man, ConversionHelper.ToString(parts(0)), ConversionHelper.ToInt32(parts(1)), ConversionHelper.ToString(parts(2)))
 
             'prüfe Freigabestatus der Chargen --> wenn alle Chargen Status aufweisen, der Konstallation entspricht --> lösche Kennzeichen für Status im Memo des OPs, der aktuelle Charge betrifft
             Select Case active

@@ -103,7 +103,7 @@ Public Class ChargenAnalysenDataProvider
 
     Friend Shared Sub InsertAnalysenMerkmalCopy(ByVal man As Mandant, ByVal artikel As String, ByVal auspraegungId As Integer, ByVal charge As String, ByVal mode As abaEnum.AnalysenCopyModes, ByVal referenz As String, _
                                                            ByVal wiederholungsTyp As abaWiederholungsTyp, ByVal wiederholungsId As Integer, ByVal reader As IGenericReader, _
-                                                           ByVal merkmalId As Integer, ByVal isNullable As Boolean, ByVal merkmalTyp As belnetor.OfficeLine.Integration.abaEnum.olUserType, ByVal probenPalette As String, ByVal probenQuelle As String)
+                                                           ByVal merkmalId As Integer, ByVal isNullable As Boolean, ByVal merkmalTyp As obvetorEnum.olUserType, ByVal probenPalette As String, ByVal probenQuelle As String)
         Try
             ChargenAnalysenSql.InsertAnalysenMerkmalCopyCommand(man, artikel, auspraegungId, charge, mode, referenz, wiederholungsTyp, wiederholungsId, reader, merkmalId, isNullable, merkmalTyp, probenPalette, probenQuelle).ExecuteNonQuery()
         Catch ex As Exception

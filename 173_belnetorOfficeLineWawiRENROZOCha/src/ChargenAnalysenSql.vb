@@ -525,7 +525,7 @@ Public Class ChargenAnalysenSql
   ''' plus the matching Sollwert column in article mode. merkmalTyp and isNullable come from the
   ''' caller, not from the reader.
   ''' </summary>
-  Friend Shared Function InsertAnalysenMerkmalCopyCommand(ByVal man As Mandant, ByVal artikel As String, ByVal auspraegungId As Integer, ByVal charge As String, ByVal mode As AnalysenCopyModes, ByVal referenz As String, ByVal wiederholungsTyp As abaWiederholungsTyp, ByVal wiederholungsId As Integer, ByVal reader As Renlarex.OfficeLine.Data.IGenericReader, ByVal merkmalId As Integer, ByVal isNullable As Boolean, ByVal merkmalTyp As belnetor.OfficeLine.Integration.abaEnum.olUserType, ByVal probenPalette As String, ByVal probenQuelle As String) As Renlarex.OfficeLine.Data.IGenericCommand
+  Friend Shared Function InsertAnalysenMerkmalCopyCommand(ByVal man As Mandant, ByVal artikel As String, ByVal auspraegungId As Integer, ByVal charge As String, ByVal mode As AnalysenCopyModes, ByVal referenz As String, ByVal wiederholungsTyp As abaWiederholungsTyp, ByVal wiederholungsId As Integer, ByVal reader As Renlarex.OfficeLine.Data.IGenericReader, ByVal merkmalId As Integer, ByVal isNullable As Boolean, ByVal merkmalTyp As obvetorEnum.olUserType, ByVal probenPalette As String, ByVal probenQuelle As String) As Renlarex.OfficeLine.Data.IGenericCommand
 
     Try
       ' A new AnalysenID is drawn on every call, so each copied characteristic becomes its own

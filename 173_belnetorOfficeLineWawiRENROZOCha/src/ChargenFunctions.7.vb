@@ -390,7 +390,7 @@ Partial Public Class ChargenFunctions
 
 		Dim withReference As Boolean
 		Dim merkmalsId As Integer
-		Dim merkmalsTyp As Integration.abaEnum.olUserType
+		Dim merkmalsTyp As obvetorEnum.olUserType
 		Dim ok As Boolean
 		Dim isNullable As Boolean
 		Dim existiert As Boolean
@@ -443,10 +443,10 @@ Partial Public Class ChargenFunctions
 					merkmalsId = 0
 					isNullable = False
 					existiert = False
-					merkmalsTyp = Integration.abaEnum.olUserType.elTypText
+					merkmalsTyp = obvetorEnum.olUserType.elTypText
 
 					merkmalsId = reader.GetInt32("MerkmalID")
-					merkmalsTyp = CType(reader.GetInt16("MerkmalTyp"), Integration.abaEnum.olUserType)
+					merkmalsTyp = CType(reader.GetInt16("MerkmalTyp"), obvetorEnum.olUserType)
 
 					ok = False
 
@@ -511,9 +511,9 @@ Partial Public Class ChargenFunctions
 										Else
 											' analysenmerkmal leer einbuchen
 											Select Case merkmalsTyp
-												Case Integration.abaEnum.olUserType.elTypDatum
+												Case obvetorEnum.olUserType.elTypDatum
 													.IstwertDate = CDate(Nothing)
-												Case Integration.abaEnum.olUserType.elTypText
+												Case obvetorEnum.olUserType.elTypText
 													.IstwertText = ""
 												Case Else
 													.IstwertNum = CDec(0)
@@ -524,7 +524,7 @@ Partial Public Class ChargenFunctions
 									' Target value and tolerances are copied according to the
 									' characteristic type, and database NULL becomes Nothing.
 									Select Case merkmalsTyp
-										Case Integration.abaEnum.olUserType.elTypDatum
+										Case obvetorEnum.olUserType.elTypDatum
 											' update sollwert of chargenanalyse with artikel-/kontovalue
 											If reader.IsDBNull("SollwertDate") Then
 												.SollwertDate = Nothing
@@ -542,7 +542,7 @@ Partial Public Class ChargenFunctions
 												.ToleranzAbsolutMaxDate = reader.GetDateTime("ToleranzAbsolutMaxDate")
 											End If
 
-										Case Integration.abaEnum.olUserType.elTypText
+										Case obvetorEnum.olUserType.elTypText
 											If reader.IsDBNull("SollwertText") Then
 												.SollwertText = Nothing
 											Else
@@ -697,7 +697,7 @@ Partial Public Class ChargenFunctions
 				Do While reader.Read()
 					Dim existiert As Boolean = False
 					Dim merkmalsId As Integer = reader.GetInt32("MerkmalID")
-					Dim merkmalsTyp As Integration.abaEnum.olUserType = CType(reader.GetInt16("MerkmalTyp"), Integration.abaEnum.olUserType)
+					Dim merkmalsTyp As obvetorEnum.olUserType = CType(reader.GetInt16("MerkmalTyp"), obvetorEnum.olUserType)
 					Dim isNullable As Boolean = False
 
 					If wiederholungsTyp Is Nothing Then

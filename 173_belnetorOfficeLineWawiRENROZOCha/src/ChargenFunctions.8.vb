@@ -89,7 +89,7 @@ Partial Public Class ChargenFunctions
                     Dim analysenmerkmalId As Integer = reader.GetInt32("MerkmalID")
                     ' With Option Strict Off, the Int16 column is converted implicitly to the
                     ' enum type.
-                    Dim typ As belnetor.OfficeLine.Integration.abaEnum.olUserType = reader.GetInt16("MerkmalTyp")
+                    Dim typ As obvetorEnum.olUserType = reader.GetInt16("MerkmalTyp")
                     Dim nullable As Boolean = False
                     'Wenn wir uns auf der Wiederholung befinden, dann muss kein Analysemerkmal-Check gemacht werden
                     If wiederholungsTyp Is Nothing Then

@@ -239,7 +239,7 @@ Partial Public Class ChargenFunctions
                     ' skipped.
                     If analyseIntervall <= 0 Then Continue While
                     Dim merkmalId As Integer = reader.GetInt32("MerkmalID")
-                    Dim merkmalTyp As belnetor.OfficeLine.Integration.abaEnum.olUserType = CType(reader.GetInt16("MerkmalTyp"), belnetor.OfficeLine.Integration.abaEnum.olUserType)
+                    Dim merkmalTyp As obvetorEnum.olUserType = CType(reader.GetInt16("MerkmalTyp"), obvetorEnum.olUserType)
                     Dim nullable As Boolean = False
                     'neu 2.5:
                     nullable = reader.GetDBBoolean("Nullable")
@@ -482,13 +482,13 @@ Partial Public Class ChargenFunctions
                                 If userField.Value Is DBNull.Value Or userField.Value Is Nothing Then
                                     cmd.AppendInParameter(userField.Name, GetType(System.Int16), DBNull.Value)
                                 Else
-                                    cmd.AppendInParameter(userField.Name, GetType(System.Int16), ToInt16(userField.Value))
+                                    cmd.AppendInParameter(userField.Name, GetType(System.Int16), ConversionHelper.ToInt16(userField.Value))
                                 End If
                             Case UserDefinedFieldType.IntegerValue
                                 If userField.Value Is DBNull.Value Or userField.Value Is Nothing Then
                                     cmd.AppendInParameter(userField.Name, GetType(System.Int16), DBNull.Value)
                                 Else
-                                    cmd.AppendInParameter(userField.Name, GetType(System.Int32), ToInt32(userField.Value))
+                                    cmd.AppendInParameter(userField.Name, GetType(System.Int32), ConversionHelper.ToInt32(userField.Value))
                                 End If
                             Case UserDefinedFieldType.CurrencyValue
                                 If userField.Value Is DBNull.Value Or userField.Value Is Nothing Then
@@ -501,7 +501,7 @@ Partial Public Class ChargenFunctions
                                 If Not DateTimeHelper.IsValidDate(userField.Value) Then
                                     cmd.AppendInParameter(userField.Name, GetType(System.DateTime), DBNull.Value)
                                 Else
-                                    cmd.AppendInParameter(userField.Name, GetType(System.DateTime), ToDateTime(userField.Value))
+                                    cmd.AppendInParameter(userField.Name, GetType(System.DateTime), ConversionHelper.ToDateTime(userField.Value))
                                 End If
                             Case UserDefinedFieldType.StringValue
                                 If userField.Value Is DBNull.Value Or userField.Value Is Nothing Then

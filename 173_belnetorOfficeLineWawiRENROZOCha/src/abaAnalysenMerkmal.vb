@@ -19,7 +19,7 @@ Public Class abaAnalysenMerkmal
     Private _merkmalGruppe As Integer
     Private _anzeigeIndex As Integer
     Private _nks As Short
-    Private _type As abaEnum.olUserType
+    Private _type As obvetorEnum.olUserType
     Private _size As Integer
     Private _comboBoxMode As abaEnum.AnalysenComboboxModes
     Private _comboBoxSource As String
@@ -70,7 +70,7 @@ Public Class abaAnalysenMerkmal
             _dirty = True
         End Set
     End Property
-    Public ReadOnly Property Type() As abaEnum.olUserType
+    Public ReadOnly Property Type() As obvetorEnum.olUserType
         Get
             Return _type
         End Get
@@ -343,7 +343,7 @@ Public Class abaAnalysenMerkmal
                     _merkmalGruppe = reader.GetInt32("MerkmalGruppe")
                     _aktiv = reader.GetDBBoolean("Aktiv")
                     _nks = reader.GetInt16("Nks")
-                    _type = CType(reader.GetValue("Type"), abaEnum.olUserType)
+                    _type = CType(reader.GetValue("Type"), obvetorEnum.olUserType)
                     _size = reader.GetInt32("Size")
                     _comboBoxMode = CType(reader.GetInt16("ComboBoxMode"), abaEnum.AnalysenComboboxModes)
                     _comboBoxSource = reader.GetString("ComboBoxSource")
@@ -401,8 +401,8 @@ Public Class abaAnalysenMerkmal
 
             ' Check
             If _istBewertungRelativ Then
-                If (_type = abaEnum.olUserType.olBoolean) Or _
-                   (_type = abaEnum.olUserType.olString) Then
+                If (_type = obvetorEnum.olUserType.olBoolean) Or _
+                   (_type = obvetorEnum.olUserType.olString) Then
                     _istBewertungRelativ = False
                 End If
             End If
@@ -526,7 +526,7 @@ Public Class abaAnalysenMerkmal
             _merkmalGruppe = 0
             _aktiv = True
             _nks = 0
-            _type = abaEnum.olUserType.olDecimal
+            _type = obvetorEnum.olUserType.olDecimal
             _size = 0
             _comboBoxMode = abaEnum.AnalysenComboboxModes.AnalysenComboboxModeOff
             _comboBoxSource = String.Empty
@@ -631,19 +631,19 @@ Public Class abaAnalysenMerkmal
     ''' from olString with Size 40 to olDecimal sets Size to 0. Relative evaluation is cleared for
     ''' Boolean and string types. Nothing is written to the database here.
     ''' </summary>
-    Public Sub SetType(ByVal type As abaEnum.olUserType)
+    Public Sub SetType(ByVal type As obvetorEnum.olUserType)
         If type = _type Then Exit Sub
         _type = type
         _dirty = True
         ' Size und Nks löschen / rücksetzen
-        If _type <> abaEnum.olUserType.olString Then _size = 0
-        If _type <> abaEnum.olUserType.olDecimal Then _nks = 0
+        If _type <> obvetorEnum.olUserType.olString Then _size = 0
+        If _type <> obvetorEnum.olUserType.olDecimal Then _nks = 0
         ' Check : Analysenart relativ
         If _istBewertungRelativ Then
             ' True = relativ
             ' False = absolut
-            If (_type = abaEnum.olUserType.olBoolean) Or _
-               (_type = abaEnum.olUserType.olString) Then
+            If (_type = obvetorEnum.olUserType.olBoolean) Or _
+               (_type = obvetorEnum.olUserType.olString) Then
                 _istBewertungRelativ = False
             End If
         End If

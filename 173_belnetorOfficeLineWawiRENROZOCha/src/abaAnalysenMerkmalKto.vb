@@ -405,9 +405,9 @@ Public Class abaAnalysenMerkmalKto
         Get
             If Me._analysenMerkmal Is Nothing Then Return Nothing
             Select Case Me._analysenMerkmal.Type
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Char
+                Case obvetorEnum.olUserType.Char
                     Return Me._sollwertText
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Date
+                Case obvetorEnum.olUserType.Date
                     Return Me._sollwertDate
                 Case Else
                     Return Me._sollwertNum
@@ -422,9 +422,9 @@ Public Class abaAnalysenMerkmalKto
         Get
             If Me._analysenMerkmal Is Nothing Then Return Nothing
             Select Case Me._analysenMerkmal.Type
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Char
+                Case obvetorEnum.olUserType.Char
                     Return Me._toleranzAbsolutMinText
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Date
+                Case obvetorEnum.olUserType.Date
                     Return Me._toleranzAbsolutMinDate
                 Case Else
                     Return Me._toleranzAbsolutMinNum
@@ -439,9 +439,9 @@ Public Class abaAnalysenMerkmalKto
         Get
             If Me._analysenMerkmal Is Nothing Then Return Nothing
             Select Case Me._analysenMerkmal.Type
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Char
+                Case obvetorEnum.olUserType.Char
                     Return Me._toleranzAbsolutMaxText
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Date
+                Case obvetorEnum.olUserType.Date
                     Return Me._toleranzAbsolutMaxDate
                 Case Else
                     Return Me._toleranzAbsolutMaxNum

@@ -625,9 +625,9 @@ ExitFunction:
             ' field, and only String and DateTime use their own fields. A Nullable without a value
             ' is boxed as Nothing.
             Select Case (_abaAnalysenMerkmal.Type)
-                Case abaEnum.olUserType.olString
+                Case obvetorEnum.olUserType.olString
                     Return _istwertText
-                Case abaEnum.olUserType.olDateTime
+                Case obvetorEnum.olUserType.olDateTime
                     Return _istwertDate
                 Case Else
                     Return _istwertNum
@@ -638,9 +638,9 @@ ExitFunction:
     Public ReadOnly Property Sollwert() As Object
         Get
             Select Case (_abaAnalysenMerkmal.Type)
-                Case abaEnum.olUserType.olString
+                Case obvetorEnum.olUserType.olString
                     Return _sollwertText
-                Case abaEnum.olUserType.olDateTime
+                Case obvetorEnum.olUserType.olDateTime
                     Return _sollwertDate
                 Case Else
                     Return _sollwertNum
@@ -651,9 +651,9 @@ ExitFunction:
     Public ReadOnly Property ToleranzAbsolutMin() As Object
         Get
             Select Case (_abaAnalysenMerkmal.Type)
-                Case abaEnum.olUserType.olString
+                Case obvetorEnum.olUserType.olString
                     Return _toleranzAbsolutMinText
-                Case abaEnum.olUserType.olDateTime
+                Case obvetorEnum.olUserType.olDateTime
                     Return _toleranzAbsolutMinDate
                 Case Else
                     Return _toleranzAbsolutMinNum
@@ -664,9 +664,9 @@ ExitFunction:
     Public ReadOnly Property ToleranzAbsolutMax() As Object
         Get
             Select Case (_abaAnalysenMerkmal.Type)
-                Case abaEnum.olUserType.olString
+                Case obvetorEnum.olUserType.olString
                     Return _toleranzAbsolutMaxText
-                Case abaEnum.olUserType.olDateTime
+                Case obvetorEnum.olUserType.olDateTime
                     Return _toleranzAbsolutMaxDate
                 Case Else
                     Return _toleranzAbsolutMaxNum
@@ -755,9 +755,9 @@ ExitFunction:
 
     Public Function IstwertFormatiert() As String
     Select Case (_abaAnalysenMerkmal.Type)
-      Case abaEnum.olUserType.olString
+      Case obvetorEnum.olUserType.olString
         Return _istwertText
-      Case abaEnum.olUserType.olDateTime
+      Case obvetorEnum.olUserType.olDateTime
         If (_istwertDate.HasValue) Then
           ' Both checks lead to the same culture-dependent text. No value, or a value neither
           ' check accepts, yields an empty string.
@@ -786,9 +786,9 @@ ExitFunction:
 
     Public Function SollwertFormatiert() As String
     Select Case (_abaAnalysenMerkmal.Type)
-      Case abaEnum.olUserType.olString
+      Case obvetorEnum.olUserType.olString
         Return _sollwertText
-      Case abaEnum.olUserType.olDateTime
+      Case obvetorEnum.olUserType.olDateTime
         If (_sollwertDate.HasValue) Then
           If DateTimeHelper.IsValidDate(_sollwertDate.Value) Then
             Return _sollwertDate.Value.ToString
@@ -812,9 +812,9 @@ ExitFunction:
 
   Public Function ToleranzAbsolutMinFormatiert() As String
     Select Case (_abaAnalysenMerkmal.Type)
-      Case abaEnum.olUserType.olString
+      Case obvetorEnum.olUserType.olString
         Return _toleranzAbsolutMinText
-      Case abaEnum.olUserType.olDateTime
+      Case obvetorEnum.olUserType.olDateTime
         If (_toleranzAbsolutMinDate.HasValue) Then
           If DateTimeHelper.IsValidDate(_toleranzAbsolutMinDate.Value) Then
             Return _toleranzAbsolutMinDate.Value.ToString
@@ -838,9 +838,9 @@ ExitFunction:
 
   Public Function ToleranzAbsolutMaxFormatiert() As String
     Select Case (_abaAnalysenMerkmal.Type)
-      Case abaEnum.olUserType.olString
+      Case obvetorEnum.olUserType.olString
         Return _toleranzAbsolutMaxText
-      Case abaEnum.olUserType.olDateTime
+      Case obvetorEnum.olUserType.olDateTime
         If (_toleranzAbsolutMaxDate.HasValue) Then
           If DateTimeHelper.IsValidDate(_toleranzAbsolutMaxDate.Value) Then
             Return _toleranzAbsolutMaxDate.Value.ToString
@@ -1062,7 +1062,7 @@ ExitFunction:
         ' Only the actual value is normalized here; target and tolerance values are left as read.
         ' ValidateValues applies the same rules to all four value groups.
         Select Case _abaAnalysenMerkmal.Type
-          Case abaEnum.olUserType.olBoolean
+          Case obvetorEnum.olUserType.olBoolean
             ' Istwert
             If _istwertNum.HasValue Then
               ' The Boolean is stored back into a Decimal, so any non-zero value becomes -1
@@ -1072,7 +1072,7 @@ ExitFunction:
             _istwertDate = Nothing
             _istwertText = String.Empty
 
-          Case abaEnum.olUserType.olInteger
+          Case obvetorEnum.olUserType.olInteger
             ' Istwert
             If _istwertNum.HasValue Then
               ' Convert.ToInt32 rounds half to even, e.g. 2.5 becomes 2 and 3.5 becomes 4. A value
@@ -1082,7 +1082,7 @@ ExitFunction:
             _istwertDate = Nothing
             _istwertText = String.Empty
 
-          Case abaEnum.olUserType.olLong
+          Case obvetorEnum.olUserType.olLong
             ' Istwert
             If _istwertNum.HasValue Then
               _istwertNum = Convert.ToInt64(_istwertNum.Value)
@@ -1090,17 +1090,17 @@ ExitFunction:
             _istwertDate = Nothing
             _istwertText = String.Empty
 
-          Case abaEnum.olUserType.olCurrency
+          Case obvetorEnum.olUserType.olCurrency
             ' Istwert
             _istwertDate = Nothing
             _istwertText = String.Empty
 
-          Case abaEnum.olUserType.olDateTime
+          Case obvetorEnum.olUserType.olDateTime
             ' Istwert
             _istwertNum = Nothing
             _istwertText = String.Empty
 
-          Case abaEnum.olUserType.olString
+          Case obvetorEnum.olUserType.olString
             ' Istwert
             _istwertNum = Nothing
             _istwertDate = Nothing
@@ -1268,13 +1268,13 @@ ExitFunction:
       ' No matching row leaves all target and tolerance values unchanged. Only the first row is
       ' read.
       If (Not (rs.BOF And rs.EOF)) Then
-        Dim typ As abaEnum.olUserType = CType(rs.GetInt16("MerkmalTyp"), abaEnum.olUserType)
+        Dim typ As obvetorEnum.olUserType = CType(rs.GetInt16("MerkmalTyp"), obvetorEnum.olUserType)
 
         ' Only the fields of the current characteristic's type are refreshed, and the other two
         ' groups keep their values. An empty text column becomes String.Empty here, whereas Load
         ' stores Nothing.
         Select Case _abaAnalysenMerkmal.Type
-          Case abaEnum.olUserType.olDateTime
+          Case obvetorEnum.olUserType.olDateTime
             ' Sollwert
             If rs.IsDBNull("SollwertDate") Then
               _sollwertDate = Nothing
@@ -1296,7 +1296,7 @@ ExitFunction:
               _toleranzAbsolutMaxDate = rs.GetDateTime("ToleranzAbsolutMaxDate")
             End If
 
-          Case abaEnum.olUserType.olString
+          Case obvetorEnum.olUserType.olString
             ' Sollwert
             If rs.IsDBNull("SollwertText") Then
               _sollwertText = String.Empty
@@ -1444,7 +1444,7 @@ ExitFunction:
       ' Normalizes all four value groups to the characteristic's type and empties the fields of
       ' the other types, without setting Dirty. Boolean turns any non-zero value into -1, and
       ' Integer and Long round half to even, e.g. 7.5 becomes 8.
-      Case abaEnum.olUserType.olBoolean
+      Case obvetorEnum.olUserType.olBoolean
         '' Istwert
         If _istwertNum.HasValue Then
           _istwertNum = Convert.ToBoolean(_istwertNum.Value)
@@ -1470,7 +1470,7 @@ ExitFunction:
         _toleranzAbsolutMaxDate = Nothing
         _toleranzAbsolutMaxText = String.Empty
 
-      Case abaEnum.olUserType.olInteger
+      Case obvetorEnum.olUserType.olInteger
         '' Istwert
         If _istwertNum.HasValue Then
           _istwertNum = Convert.ToInt32(_istwertNum.Value)
@@ -1496,7 +1496,7 @@ ExitFunction:
         _toleranzAbsolutMaxDate = Nothing
         _toleranzAbsolutMaxText = String.Empty
 
-      Case abaEnum.olUserType.olLong
+      Case obvetorEnum.olUserType.olLong
         '' Istwert
         If _istwertNum.HasValue Then
           _istwertNum = Convert.ToInt64(_istwertNum.Value)
@@ -1523,7 +1523,7 @@ ExitFunction:
         _toleranzAbsolutMaxText = String.Empty
 
       ' Currency keeps the Decimal with all its places; only the Date and Text fields are dropped.
-      Case abaEnum.olUserType.olCurrency
+      Case obvetorEnum.olUserType.olCurrency
         '' Istwert
         _istwertDate = Nothing
         _istwertText = String.Empty
@@ -1537,7 +1537,7 @@ ExitFunction:
         _toleranzAbsolutMaxDate = Nothing
         _toleranzAbsolutMaxText = String.Empty
 
-      Case abaEnum.olUserType.olDateTime
+      Case obvetorEnum.olUserType.olDateTime
         '' Istwert
         _istwertNum = Nothing
         _istwertText = String.Empty
@@ -1551,7 +1551,7 @@ ExitFunction:
         _toleranzAbsolutMaxNum = Nothing
         _toleranzAbsolutMaxText = String.Empty
 
-      Case abaEnum.olUserType.olString
+      Case obvetorEnum.olUserType.olString
         '' Istwert
         _istwertNum = Nothing
         _istwertDate = Nothing
@@ -1567,11 +1567,11 @@ ExitFunction:
     End Select
   End Sub
 
-  Private Function ValueToSql(ByVal wert As Object, ByVal sqlTyp As abaEnum.sqlServerTypes) As String
+  Private Function ValueToSql(ByVal wert As Object, ByVal sqlTyp As obvetorEnum.sqlServerTypes) As String
     Try
       ' String values are cut to the characteristic's Size characters before conversion, e.g. Size
       ' 5 turns "ABCDEFG" into "ABCDE".
-      If _abaAnalysenMerkmal.Type = abaEnum.olUserType.olString Then
+      If _abaAnalysenMerkmal.Type = obvetorEnum.olUserType.olString Then
         wert = Left(CStr(wert), _abaAnalysenMerkmal.Size)
       End If
 
