@@ -22,6 +22,7 @@ Public Class abaEnum
         OL_CHARGE = SECURITY_APP_CHARGEN
         wawiChargen = SECURITY_APP_CHARGEN
         Paletten = SECURITY_APP_PALETTEN
+        ChargenFreigaben = SECURITY_APP_CHARGEN
     End Enum
 
     Public Enum abaETIKETT_TYPEN As Short

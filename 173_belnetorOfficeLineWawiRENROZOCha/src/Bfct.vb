@@ -82,6 +82,7 @@ ERR_Handler:
                       MsgBoxStyle.Exclamation, title)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function CatchException(ByVal ex As Exception, Optional ByVal title As String = "", Optional ByVal buttons As MsgBoxStyle = MsgBoxStyle.OkOnly) As MsgBoxResult
         Dim displayMessage As String = String.Empty
         Try

@@ -494,7 +494,7 @@ Partial Public Class ChargenFunctions
                                 If userField.Value Is DBNull.Value Or userField.Value Is Nothing Then
                                     cmd.AppendInParameter(userField.Name, GetType(System.Decimal), DBNull.Value)
                                 Else
-                                    cmd.AppendInParameter(userField.Name, GetType(System.Decimal), ToDecimal(userField.Value))
+                                    cmd.AppendInParameter(userField.Name, GetType(System.Decimal), ConversionHelper.ToDecimal(userField.Value))
                                 End If
                             Case UserDefinedFieldType.DateTimeValue
                                 ' Invalid dates are written as NULL, not rejected.

@@ -39,7 +39,7 @@ Friend Class frmSysInput
         ' Cancel puts back the value passed in, so the text box again holds the caller's value.
         ' Only "Pass" is written, so "KeyValue" and "PressOk" keep whatever the bag held before.
         txtKey.Text = _mvntOldValue
-        ParameterBag.ShortValues.Item("Pass") = ToInt16(False)
+        ParameterBag.ShortValues.Item("Pass") = ConversionHelper.ToInt16(False)
         Me.Hide()
         Me.Close()
     End Sub
@@ -66,7 +66,7 @@ Friend Class frmSysInput
 
         ' Results are written only after input passes validation. -1 is the Visual Basic value of
         ' True.
-        ParameterBag.ShortValues.Item("Pass") = ToInt16(True)
+        ParameterBag.ShortValues.Item("Pass") = ConversionHelper.ToInt16(True)
         ParameterBag.ObjectValues.Item("KeyValue") = txtKey.Text
         ParameterBag.ObjectValues.Item("PressOk") = -1
         Me.Hide()
@@ -183,7 +183,7 @@ Friend Class frmSysInput
         Try
             Select Case _mVarType
                 Case VariantType.Boolean
-                    anyVal = ToBoolean(anyVal)
+                    anyVal = ConversionHelper.ToBoolean(anyVal)
                 Case VariantType.Byte
                     anyVal = CByte(anyVal)
                 Case VariantType.Date

@@ -9,13 +9,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data.FromVbNet;
 /// Builds the read commands for analysis characteristics assigned to an article or to an account,
 /// always restricted to the client and to active master characteristics.
 /// </summary>
-internal static class AnalysenMerkmalFunctionsSql
+public static class AnalysenMerkmalFunctionsSql
 {
     /// <summary>
     /// For a parts-list element the filter uses referenz with variant ID 0 and ignores artikel and
     /// auspraegungId; otherwise it uses artikel with the given variant ID.
     /// </summary>
-    internal static IGenericCommand ArtikelAnalysenMerkmaleSelectCommand(Mandant man, string artikel, int auspraegungId, string wiederholungsTyp, bool istStuecklistenelement, string referenz = "EMPTY")
+    public static IGenericCommand ArtikelAnalysenMerkmaleSelectCommand(Mandant man, string artikel, int auspraegungId, string wiederholungsTyp, bool istStuecklistenelement, string referenz = "EMPTY")
     {
         var strWhereClause = new StringBuilder();
         var strCommand = new StringBuilder();
@@ -109,7 +109,7 @@ internal static class AnalysenMerkmalFunctionsSql
     /// mitPlatzhalter makes '*' rows and variant 0 count as matches and fills account and article
     /// groups from the master data; without it only exact account and article values are used.
     /// </summary>
-    internal static IGenericCommand KontoAnalysenMerkmaleSelectCommand(Mandant man, string artikel, int auspraegungId, string kto, bool mitPlatzhalter, bool istStuecklistenelement, string referenz = "EMPTY")
+    public static IGenericCommand KontoAnalysenMerkmaleSelectCommand(Mandant man, string artikel, int auspraegungId, string kto, bool mitPlatzhalter, bool istStuecklistenelement, string referenz = "EMPTY")
     {
         StringBuilder strWhereClause;
         StringBuilder strFromClause;
