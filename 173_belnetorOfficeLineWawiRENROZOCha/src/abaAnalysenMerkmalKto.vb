@@ -698,7 +698,7 @@ Public Class abaAnalysenMerkmalKto
 
             If merkmalAbf.AnalysenMerkmal IsNot Nothing Then .SetMerkmalId(merkmalAbf.AnalysenMerkmal.MerkmalID)
 
-            If merkmalAbf.AbfBereich = Sage100.Wawi.RENROZO.ChargenAnalysen.ChargenAnalysenEnum.AnalysenMerkmaleAbfBereich.AnaMerkmAbfBereichStamm Then
+            If merkmalAbf.AbfBereich = belnetor.RENROZO.Chargen.ChargenAnalysenEnum.AnalysenMerkmaleAbfBereich.AnaMerkmAbfBereichStamm Then
                 .SetId(merkmalAbf.ID)
             Else
                 .SetBelPosId(merkmalAbf.BelPosId, merkmalAbf.StId)

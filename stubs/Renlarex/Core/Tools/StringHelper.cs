@@ -8,7 +8,7 @@ namespace Renlarex.Core.Tools
         public static bool EqualsIgnCase(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 
         /// <summary>Puts the arguments in for the placeholders {0}, {1}, … and %1, %2, … of the text.</summary>
-        public static string ReplaceString(string text, params object[] args)
+        public static string ReplaceString(this string text, params object[] args)
         {
             if (text == null) return string.Empty;
             // ReplaceString(text, value, "$n"): the value for the named token
@@ -20,6 +20,9 @@ namespace Renlarex.Core.Tools
             }
             return text;
         }
+
+        /// <summary>The same under the name 173 calls (also as an extension of the text).</summary>
+        public static string ReplaceParameters(this string text, params object[] args) => ReplaceString(text, args);
 
         /// <summary>The text in double quotes, quotes inside doubled (a CSV field).</summary>
         public static string FormatDoubleQuoted(string text) => "\"" + (text ?? string.Empty).Replace("\"", "\"\"") + "\"";

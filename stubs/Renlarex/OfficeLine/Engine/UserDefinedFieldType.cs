@@ -25,6 +25,13 @@ namespace Renlarex.OfficeLine.Engine
         Decimal = Price,
         NumberWithDecimals = Price,
         Date = Dates,
-        Datum = Dates
+        Datum = Dates,
+        // names of 173
+        BooleanValue = Flag,
+        ShortValue = SmallNumber,
+        IntegerValue = Number,
+        CurrencyValue = Price,
+        DateTimeValue = Dates,
+        StringValue = Text
     }
 }

@@ -71,6 +71,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>The entry screen's state of the position (IsSelected, IsDeleted).</summary>
         public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
         public int AuspraegungsHandle { get; set; }
+        /// <summary>The same under the name 173 reads.</summary>
+        public int AuspraegungId { get => AuspraegungsHandle; set => AuspraegungsHandle = value; }
         public int PlatzHandle { get; set; }
         public decimal Menge { get; set; }
         public short MengeNks { get; set; }
