@@ -12,6 +12,8 @@ namespace Renlarex.Licensing.OfficeLine
         OlRahmenvertrag = Rahmenvertraege,
         SB_RV = Rahmenvertraege,
         /// <summary>Article variants (names of 063).</summary>
-        AuspraegungFunktionalitaet = 65536
+        AuspraegungFunktionalitaet = 65536,
+        /// <summary>Storage places (173).</summary>
+        UseLagerplatzdaten = 131072
     }
 }

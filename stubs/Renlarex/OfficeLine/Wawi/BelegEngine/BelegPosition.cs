@@ -51,6 +51,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Positionstyp Positionstyp { get; set; } = Positionstyp.Artikel;
         public string Artikelnummer { get; set; }
         public int AuspraegungsHandle { get; set; }
+        /// <summary>The same under the name 173 reads.</summary>
+        public int AuspraegungId { get => AuspraegungsHandle; set => AuspraegungsHandle = value; }
         public string Bezeichnung1 { get; set; }
         public string Langtext { get; set; }
         public string LangtextHtml { get; set; }
