@@ -427,7 +427,7 @@ Partial Public Class ChargenFunctions
 
 			' Analysenmerkmale abrufen
 			If mode = abaEnum.AnalysenCopyModes.AnalysenCopyModeArtikel Then
-				Analysenmerkmale = AnalysenMerkmalFunctionsSql.ArtikelAnalysenMerkmaleSelectCommand(man, artikel, auspraegungId, wiederholungsTyp, withReference, referenz)
+				Analysenmerkmale = AnalysenMerkmalFunctionsSql.ArtikelAnalysenMerkmaleSelectCommand(man, artikel, auspraegungId, wiederholungsTyp?.WiederholungsTyp, withReference, referenz)
 			ElseIf mode = abaEnum.AnalysenCopyModes.AnalysenCopyModeKonto Then
 				Analysenmerkmale = AnalysenMerkmalFunctionsSql.KontoAnalysenMerkmaleSelectCommand(man, artikel, auspraegungId, kto, True, withReference, referenz)
 			Else

@@ -76,7 +76,7 @@ Partial Public Class ChargenFunctions
             End If
             Select Case mode
                 Case abaEnum.AnalysenCopyModes.AnalysenCopyModeArtikel
-                    command = ArtikelAnalysenMerkmaleSelectCommand(man, artikel, auspraegungId, wiederholungsTyp, rueckwirkend, referenz)
+                    command = ArtikelAnalysenMerkmaleSelectCommand(man, artikel, auspraegungId, wiederholungsTyp?.WiederholungsTyp, rueckwirkend, referenz)
                 Case abaEnum.AnalysenCopyModes.AnalysenCopyModeKonto
                     command = KontoAnalysenMerkmaleSelectCommand(man, artikel, auspraegungId, kto, True, rueckwirkend, referenz)
             End Select
