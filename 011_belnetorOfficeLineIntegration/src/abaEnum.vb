@@ -52,6 +52,35 @@ Public Class abaEnum
         ''' <summary>Names of the MDE release (015): no release yet, awaiting the batch release.</summary>
         KeineFreigabe = UNBEKANNT
         Chargenfreigabe = UNBEPROBT
+        ''' <summary>Names of 173: batch/pallet states of other versions; the scrapped batch counts as released.</summary>
+        CHARGE_FREIGEGEBEN = FREIGEGEBEN
+        CHARGE_GESPERRT = GESPERRT
+        SPERRE = GESPERRT
+        Gesperrter_Bestand = GESPERRT
+        Freigegebener_Bestand = FREIGEGEBEN
+        Fuer_Weiterverarbeitung_zugelassen = FREIGEGEBEN
+        WA_FREIGEGEBEN = FREIGEGEBEN
+        Freigeschaltet = FREIGEGEBEN
+        SONDERFREIGEGEBEN = SONDERFREIGABE
+        STORNIERT = SONDERFREIGABE
+        UNGEPRÜFT = UNBEPROBT
+        Automatik = UNBEKANNT
+        AutomatikGesperrt = UNBEPROBT
+        CHARGE_VERSCHROTTET_ZW_REJ = 5
+    End Enum
+
+    ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name,
+    ''' RueckverfolgbarkeitGarritixHelper.GetDefinitionListname, 131; 015, 018, 019, 151 and 173 name them here).</summary>
+    Public Enum abaGarritixListId
+        RueckverfolgbarkeitPaletteVerarbeitet = 1
+        PalettenStammdatenSave = 2
+        garritixRueckverfolgbarkeitChargenpositionSaveBefore = 3
+        garritixRueckverfolgbarkeitAnalyseWareneingangsmenge = 4
+        Charge_CreateItemChargeCreate = 5
+        Charge_CreateItem_ChargeCheck = 6
+        Charge_CreateItem_ChargeSaved = 7
+        CommonChargenEvaluation_ = 8
+        RVB_ChargenMHDErmittlung = 9
     End Enum
 
     ''' <summary>Which weight of a pallet a value is.</summary>
@@ -75,15 +104,6 @@ Public Class abaEnum
     Public Enum Lagenangaben
         AnzahlLagen = 0
         AnzahlIEKartonProLage = 1
-    End Enum
-
-    ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name; 015, 018,
-    ''' 019 name them here).</summary>
-    Public Enum abaGarritixListId
-        RueckverfolgbarkeitPaletteVerarbeitet = 1
-        PalettenStammdatenSave = 2
-        garritixRueckverfolgbarkeitChargenpositionSaveBefore = 3
-        garritixRueckverfolgbarkeitAnalyseWareneingangsmenge = 4
     End Enum
 
 End Class

@@ -405,9 +405,9 @@ Public Class abaAnalysenMerkmalKto
         Get
             If Me._analysenMerkmal Is Nothing Then Return Nothing
             Select Case Me._analysenMerkmal.Type
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Char
+                Case obvetorEnum.olUserType.Char
                     Return Me._sollwertText
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Date
+                Case obvetorEnum.olUserType.Date
                     Return Me._sollwertDate
                 Case Else
                     Return Me._sollwertNum
@@ -422,9 +422,9 @@ Public Class abaAnalysenMerkmalKto
         Get
             If Me._analysenMerkmal Is Nothing Then Return Nothing
             Select Case Me._analysenMerkmal.Type
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Char
+                Case obvetorEnum.olUserType.Char
                     Return Me._toleranzAbsolutMinText
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Date
+                Case obvetorEnum.olUserType.Date
                     Return Me._toleranzAbsolutMinDate
                 Case Else
                     Return Me._toleranzAbsolutMinNum
@@ -439,9 +439,9 @@ Public Class abaAnalysenMerkmalKto
         Get
             If Me._analysenMerkmal Is Nothing Then Return Nothing
             Select Case Me._analysenMerkmal.Type
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Char
+                Case obvetorEnum.olUserType.Char
                     Return Me._toleranzAbsolutMaxText
-                Case belnetor.OfficeLine.Integration.abaEnum.olUserType.Date
+                Case obvetorEnum.olUserType.Date
                     Return Me._toleranzAbsolutMaxDate
                 Case Else
                     Return Me._toleranzAbsolutMaxNum
@@ -698,7 +698,7 @@ Public Class abaAnalysenMerkmalKto
 
             If merkmalAbf.AnalysenMerkmal IsNot Nothing Then .SetMerkmalId(merkmalAbf.AnalysenMerkmal.MerkmalID)
 
-            If merkmalAbf.AbfBereich = Sage100.Wawi.RENROZO.ChargenAnalysen.ChargenAnalysenEnum.AnalysenMerkmaleAbfBereich.AnaMerkmAbfBereichStamm Then
+            If merkmalAbf.AbfBereich = belnetor.RENROZO.Chargen.ChargenAnalysenEnum.AnalysenMerkmaleAbfBereich.AnaMerkmAbfBereichStamm Then
                 .SetId(merkmalAbf.ID)
             Else
                 .SetBelPosId(merkmalAbf.BelPosId, merkmalAbf.StId)
