@@ -178,5 +178,22 @@ namespace Reservierungen.Tests
             finally { Console.SetOut(stdout); }
             Assert.Contains("_MyHinweis = Menge ausgewählt: 6 / benötigt: 10 / offen: 4 / offen VorPos: 0", output.ToString());
         }
+
+        // RES-10: the reservations licence (043 AppLibrary calls SecurityLicenseEdit, abaReservierungenLizenzpruefungVerkauf):
+        // the licence library refuses it; the sales check (not silent) reports the refusal through a message box, which
+        // without a display cannot be shown, so the call returns an error instead of success.
+        [Fact]
+        public void Lizenzpruefung_Refused()
+        {
+            var db = NewDatabase();
+            using (var man = HostSession.Open(db))
+            {
+                var errors = new Renlarex.OfficeLine.Shared.ApplicationStateInfo();
+                Assert.False(belnetor.Sage100.Reservierungen.BasicFunctions.Lizenzpruefung(man, null, true, errors));
+                Assert.NotEqual(0, errors.Count);
+                Environment.SetEnvironmentVariable("DISPLAY", null);
+                Assert.NotEqual(string.Empty, new belnetor.Sage100.Reservierungen.RealTimeData.AppLibraryCallSecurity().Run(man, "abaReservierungenLizenzpruefungVerkauf"));
+            }
+        }
     }
 }
