@@ -248,7 +248,7 @@ namespace Chargenkosten.Tests
         }
 
         // CHK-06: the accounting hand-over of the finished production order FA 5001 (macro FibuUebergabe; 029's licence check
-        // answers true as written) takes the order's consumed batch CH-1 with the order's cost unit; on this company it
+        // answers true as written) takes the order's finished batch P-1 (finish report, type 6) with the order's cost unit; on this company it
         // writes no posting row.
         [Fact]
         public void FibuUebergabe_TakesOrderBatchesWithCostUnit()
@@ -258,7 +258,7 @@ namespace Chargenkosten.Tests
             {
                 Assert.Equal(new[] { 5001 }, belnetor.Sage100.Wawi.Chargenkosten.DataAccess.FaBelegeData.GetFaBelegePelriroUebergabe(man, 0, 0, DateTime.MinValue, DateTime.MinValue).ToArray());
                 var chargen = belnetor.Sage100.Wawi.Chargenkosten.DataAccess.FaChargeBuchungenData.GetFaChargen(man, 5001);
-                Assert.Equal(new[] { "CH-1" }, chargen.Select(c => c.Charge).ToArray());
+                Assert.Equal(new[] { "P-1" }, chargen.Select(c => c.Charge).ToArray());
                 Assert.All(chargen, c => Assert.Equal("F100", c.KostenTraeger));
             }
             Assert.Equal(0, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
