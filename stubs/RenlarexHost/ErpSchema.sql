@@ -3322,3 +3322,8 @@ ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NU
 GO
 ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
 GO
+-- 108 (additional costs' accruals): the posting-entry sessions it looks its session up in
+CREATE TABLE ELBELORBuchungserfassungSitzungen (
+    Mandant smallint NOT NULL, Sitzung int NOT NULL, Typ smallint NULL, Periode int NULL, Benutzer varchar(50) NULL,
+    Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, PRIMARY KEY (Mandant, Sitzung))
+GO

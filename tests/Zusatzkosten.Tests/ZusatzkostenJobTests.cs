@@ -304,5 +304,28 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(30m, kosten.SelectMany(k => k.ZusatzkostenSplit).Sum(x => x.BetragEW));
             }
         }
+
+        // ZK-04: forming the accruals of goods receipt EK 2 (type EEW with FiBu accruals, freight owed to carrier K200; seed
+        // zk-rueckstellung.sql), as the document save does after its licence check (app 10, refused: the save itself stops
+        // there): the freight gets an accrual booking for K200 and a FiBu transaction; customs (no accrual) get none.
+        [Fact]
+        public void CreateRueckstellungen_BooksFreightAccrual()
+        {
+            var db = NewDatabase();
+            HostSession.Seed(db, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "zk-rueckstellung.sql") });
+            using (var man = HostSession.Open(db))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                BelegZusatzkostenHelper.CreateRueckstellungen(man, beleg);
+                var c = man.MainDevice.RealConnection;
+                var b = c.QuerySingle("SELECT Kreditor, Konto, Gegenkonto, FibuTan, Buchungsbetrag FROM abaZusatzkostenRueckstellungsBuchungen WHERE BelID = 2");
+                Assert.Equal("K200", (string)b.Kreditor);
+                Assert.Equal("1600", (string)b.Konto);
+                Assert.Equal(24m, Convert.ToDecimal(b.Buchungsbetrag));
+                Assert.True(Convert.ToInt32(b.FibuTan) > 0);
+                Assert.Equal(24m, c.QuerySingle<decimal>("SELECT SRueckstellungsbetrag FROM abaZusatzkostenRueckstellungen WHERE Kreditor = 'K200'"));
+            }
+        }
     }
 }
