@@ -312,6 +312,9 @@ namespace RenlarexHost
                 case L.BelegProxyServiceCallCheckOnly:
                 case L.BelegServiceBeforeServiceCall:
                 case L.BelegServiceBeforeServiceCall_V711:
+                // the extended price entry's date take-over (058: ServiceCall=abaErwPreis{Liefertermin,Belegdatum}Uebernehmen)
+                case L.BelegpositionProxyAfterServiceCallPosPreisneuberechnung:
+                case L.BelegpositionProxyAfterServiceCallPosPreisneuberechnungEK:
                     return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
