@@ -3349,3 +3349,8 @@ ALTER TABLE ELBELORPpsRessourcenPositionen ADD SollEinzelpreis decimal(21,8) NUL
 GO
 ALTER TABLE ELBELORPpsRessourcenPositionen ADD PlatzID int NULL
 GO
+-- 108 (additional costs' accruals): the posting-entry sessions it looks its session up in
+CREATE TABLE ELBELORBuchungserfassungSitzungen (
+    Mandant smallint NOT NULL, Sitzung int NOT NULL, Typ smallint NULL, Periode int NULL, Benutzer varchar(50) NULL,
+    Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, PRIMARY KEY (Mandant, Sitzung))
+GO
