@@ -3322,3 +3322,8 @@ ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEBearbeiter varchar(255) NU
 GO
 ALTER TABLE KHKIVBelegePositionenHistorie ADD USER_MDEGeraetName varchar(255) NULL
 GO
+-- 025 086 (batch where-used trees, batch receivers): the variants of the batch and of its input batch
+ALTER TABLE dalnoViaWareneinsatz ADD AuspraegungID int NULL
+GO
+ALTER TABLE dalnoViaWareneinsatz ADD WEAuspraegungID int NULL
+GO

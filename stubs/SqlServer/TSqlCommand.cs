@@ -316,6 +316,7 @@ namespace SqlServerStandIn
         private static readonly Regex SetOption = new Regex(@"^SET\s+\w+", RegexOptions.IgnoreCase);
         private static readonly Regex SelectAssign = new Regex(@"^SELECT\s+@\w+\s*=", RegexOptions.IgnoreCase);
         private static readonly Regex Assignment = new Regex(@"^\s*@(\w+)\s*=\s*(.*)$", RegexOptions.Singleline);
+        private static readonly Regex ExecuteSql = new Regex(@"^EXEC(?:UTE)?\s+(?:\w+\.)*sp_executesql\s+(.*)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         private static readonly Regex ReturnStatement = new Regex(@"^RETURN\b\s*(.*)$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         private static readonly Regex VariableDeclaration = new Regex(@"^\s*@(\w+)\s+(?:AS\s+)?[\w]+(?:\s*\([^)]*\))?(?:\s*=\s*(.*))?$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
 
@@ -376,6 +377,27 @@ namespace SqlServerStandIn
                     {
                         ReturnValue = m.Groups[1].Value.Trim().Length > 0 ? Scalar(m.Groups[1].Value) : null;
                         return true;
+                    }
+                    else if ((m = ExecuteSql.Match(st.Sql)).Success)
+                    {
+                        // EXEC sp_executesql @stmt [, N'@a int, …' [, @a = value | value]…]: the text runs as a batch of its own with those parameters
+                        var args = TSqlProcedures.SplitTop(m.Groups[1].Value).ToList();
+                        var names = args.Count > 1 ? Regex.Matches(Convert.ToString(Evaluate(args[1])), @"@(\w+)").Cast<Match>().Select(x => x.Groups[1].Value).ToList() : new List<string>();
+                        using (var cmd = new TSqlCommand(Convert.ToString(Evaluate(args[0])), _connection))
+                        {
+                            for (int i = 2; i < args.Count; i++)
+                            {
+                                var a = Regex.Match(args[i].Trim(), @"^(?:@(\w+)\s*=\s*)?(.+)$", RegexOptions.Singleline);
+                                cmd._inner.Parameters.Add(new SqliteParameter("@" + (a.Groups[1].Success ? a.Groups[1].Value : names[i - 2]), Evaluate(a.Groups[2].Value) ?? DBNull.Value));
+                            }
+                            if (results == null) rows += Math.Max(0, cmd.ExecuteNonQuery());
+                            else
+                                using (var r = cmd.ExecuteReader())
+                                    do
+                                    {
+                                        if (r.FieldCount > 0) results.Add(BufferAny(r));
+                                    } while (r.NextResult());
+                        }
                     }
                     else if (TSqlProcedures.TryParseExec(_connection, st.Sql, Evaluate, out var proc, out var values, out var outputs))
                     {
