@@ -288,3 +288,19 @@ CREATE TABLE abaKommissionierungPalettenPos (
     Benutzer varchar(255) NULL
 )
 GO
+-- Special releases of a pallet (PaletteSonderFreigabeData): one row per release code, Aktiv -1 until reset
+CREATE TABLE abaPalettenSonderfreigaben (
+    Mandant smallint NOT NULL,
+    Versandeinheit bigint NOT NULL,
+    Belegjahr smallint NOT NULL,
+    Sonderfreigabe int NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    FreigabeBearbeiter varchar(255) NULL,
+    FreigabeDatum datetime NULL,
+    Aktiv smallint NULL,
+    StatusDatum datetime NULL,
+    StatusBearbeiter varchar(255) NULL,
+    Timestamp rowversion NULL,
+    PRIMARY KEY (Mandant, Versandeinheit, Belegjahr, Sonderfreigabe)
+)
+GO
