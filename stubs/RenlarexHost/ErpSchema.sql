@@ -3334,6 +3334,7 @@ GO
 ALTER TABLE dalnoViaWareneinsatz ADD AuspraegungID int NULL
 GO
 ALTER TABLE dalnoViaWareneinsatz ADD WEAuspraegungID int NULL
+GO
 -- 015 belnetor.OfficeLine.Wawi.MDE: the lines of a bill of resources as the MDE converter reads them
 ALTER TABLE ELBELORPpsRessourcenPositionen ADD PositionVariante varchar(255) NULL
 GO

@@ -1,13 +1,3 @@
--- Recipient tracing (087, RNZ-22): the product's work table of the batches reached from a batch, per connection, that
--- 025's ChargenEmpfaengerData fills; its DDL belongs to 025/sql, which the first commit lacks (stands here until 025/sql has it).
-CREATE TABLE IF NOT EXISTS tdalnoViaNachweis (
-    ConId int NOT NULL,
-    Mandant smallint NOT NULL,
-    Artikelnummer varchar(255) NOT NULL,
-    AuspraegungID int NOT NULL,
-    Charge varchar(255) NOT NULL
-)
-GO
 -- QS inspection protocol (087, RNZ-23): delivery notes (VVL) ask for a protocol (document type user field), offers (VVA) do
 -- not; K-100 is inspected (article user field); delivery note 7101 carries K-100 batch C1.
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitQSPruefProtokoll', 4, 'MitQSPruefProtokoll', 0, -1, 0, 0, 0)
