@@ -113,10 +113,7 @@ namespace RenrozoChargen.Tests
                 // output C1 (20 of 30) takes two thirds of M1's 50
                 Assert.Equal(33.33m, Math.Round(links.Single(l => l.Charge == "C1" && l.WECharge == "M1").MengeMA, 2));
                 Assert.Contains(links, l => l.Charge == "C2" && l.WECharge == "M2");
-                // the tree itself is filled by the database procedure abaWareneinsatzFillChargenWareneinsatzIn, which no
-                // script of the repository defines: the fill stops there.
-                int jobId = 0;
-                Assert.ThrowsAny<Exception>(() => WareneinsatzData.FillChargenWareneinsatzIn(conn, null, man.Id, ref jobId, 0, "K-100", 0, "C1", true, 1000, false, false, 5, false, false, false));
+                // the tree itself (abaWareneinsatzFill*, 025/sql): WareneinsatzJobTests
             }
         }
 
