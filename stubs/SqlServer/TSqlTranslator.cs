@@ -497,7 +497,7 @@ namespace SqlServerStandIn
                 var head = "SELECT" + m.Groups[1].Value;
                 int end = EndOfQuery(code, m.Index + m.Length);
                 code = code.Substring(0, m.Index) + head + code.Substring(m.Index + m.Length, end - (m.Index + m.Length))
-                       + " LIMIT " + count + " " + code.Substring(end);
+                       + " LIMIT " + count + (end < code.Length && char.IsLetter(code[end]) ? " " : "") + code.Substring(end);
             }
         }
 

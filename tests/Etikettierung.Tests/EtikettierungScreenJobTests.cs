@@ -84,6 +84,23 @@ namespace Etikettierung.Tests
             Assert.Contains("Printer: Zebra-03", printed);
         }
 
+        // ETI-11 (stock menu): with all twelve parameters the business process fills the label run's stock rows of connection
+        // 7 (30 pieces of E-100 on L1-01); asked for negative stock, none.
+        [Fact]
+        public void MenuLagerbestandDrucken_FillsStockRows()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-rtd.sql", "eti-lager.sql");
+            NamedParameters Args(string bestand) => new NamedParameters { new NamedParameter("ConnId", "7"), new NamedParameter("ArtikelnummerVon", "E-100"),
+                new NamedParameter("ArtikelnummerBis", "E-999"), new NamedParameter("Lagerbestand", bestand), new NamedParameter("ModeChargeSerienNr", "0"),
+                new NamedParameter("AlleMarkieren", "0"), new NamedParameter("ArtikelgruppeVon", ""), new NamedParameter("ArtikelgruppeBis", ""),
+                new NamedParameter("LagerVon", ""), new NamedParameter("LagerBis", ""), new NamedParameter("LagerplatzVon", ""), new NamedParameter("LagerplatzBis", "") };
+            var result = new BusinessProcessMenuLagerbestandDrucken().Run(man, Args("1"), null, null, new System.Collections.Generic.Dictionary<string, string>());
+            Assert.Null(result.ErrorMessage);
+            Assert.Equal(30, EtiDatabase.Count(man, "SELECT Bestand FROM tabaEtikettierungLagerbestand WHERE ConnID = 7 AND Artikelnummer = 'E-100'"));
+            new BusinessProcessMenuLagerbestandDrucken().Run(man, Args("-1"), null, null, new System.Collections.Generic.Dictionary<string, string>());
+            Assert.Equal(0, EtiDatabase.Count(man, "SELECT COUNT(*) FROM tabaEtikettierungLagerbestand WHERE ConnID = 7"));
+        }
+
         // ETI-12: production-order labels: without company settings the count is fixed, asked for, and only finished
         // articles are printed (print mode 0).
         [Fact]
