@@ -180,8 +180,8 @@ namespace RenlarexHost
             var type = Find(assemblies, typeof(MacroProcessBase)).OrderBy(t => string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase) ? 0 : 1).FirstOrDefault(t => string.Equals(MacroName(t), args[0], StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase))
                        ?? throw new ArgumentException("no macro " + args[0]);
             var prms = new NamedParameters();
-            // a value [a|b|…] is a list parameter (the selected rows): its items are the parameter's ValueList
-            prms.AddRange(Pairs(args.Skip(1)).Select(kv => kv.Value != null && kv.Value.StartsWith("[") && kv.Value.EndsWith("]")
+            // a value [a|b|…] is a list parameter (the selected rows): its items are the parameter's ValueList (JSON stays text)
+            prms.AddRange(Pairs(args.Skip(1)).Select(kv => kv.Value != null && kv.Value.StartsWith("[") && kv.Value.EndsWith("]") && kv.Value.IndexOfAny(new[] { '{', '"' }) < 0
                 ? new NamedParameter(kv.Key, kv.Value.Substring(1, kv.Value.Length - 2)) { ValueList = kv.Value.Substring(1, kv.Value.Length - 2).Split('|').Select(v => new NamedParameter(kv.Key, v)).ToList() }
                 : new NamedParameter(kv.Key, kv.Value)));
             var result = ((MacroProcessBase)Activator.CreateInstance(type)).Run(man, prms, out var cancel, out var msg);
