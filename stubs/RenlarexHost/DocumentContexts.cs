@@ -145,6 +145,7 @@ namespace RenlarexHost
                     PrintContainer = container;
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.VKBelegPositionProxyContainerPositionToBelegPosition:
+                case L.ContainerPosition: // 128 takes the dialog's screen values back under this name
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 // the document-control (Belegsteuerung) events: QuellBelID=<source document>
                 case L.Vorgang_nach_Übernehmen:

@@ -169,5 +169,31 @@ namespace Pps.Tests
                 Assert.Equal(new DateTime(2027, 1, 22), beleg.GetBelegFixtermin());
             }
         }
+        // VERF-05: the availability dialog on line 1 (36 pieces, no stock, nothing ordered): Validate answers "offer the
+        // dialog", Prepare fills the dialog's fields and its stock rows (today: 0 available), Uebernahme of today's row
+        // lowers the line to the 0 pieces available and moves its date to today.
+        [Fact]
+        public void DialogVerfuegbarkeit_ValidatePrepareUebernahme()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(DialogSeeds)))
+            {
+                var beleg = new Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(1));
+                var props = beleg.Positionen[0].GARRITIXProperties;
+                ServiceCall(man, beleg, "DialogVerfuegbarkeitValidate");
+                Assert.Equal(-1, props.ShortValues["BelnetorDialogVerfuegbarkeitValidate"]);
+                ServiceCall(man, beleg, "DialogVerfuegbarkeitPrepare");
+                Assert.Equal("A-100", props.StringValues["BelnetorVerfuegbarkeitArtikelnummer"]);
+                Assert.Equal(36m, props.DecimalValues["BelnetorVerfuegbarkeitMenge"]);
+                Assert.Equal(36m, props.DecimalValues["belnetorVerfuegbarkeitBedarfsdeckerMenge2Reduce"]);
+                var rows = (System.Collections.Generic.IEnumerable<belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand.Artikelbestand>)props.ObjectValues["BelnetorVerfuegbarkeitBelegPosInfo"];
+                Assert.Equal(DateTime.Today, rows.Last().Datum);
+                props.StringValues["BelnetorVerfuegbarkeitLieferterminSelected"] = rows.Last().Datum.ToString("g");
+                ServiceCall(man, beleg, "DialogVerfuegbarkeitUebernahme");
+                Assert.Equal(0m, beleg.Positionen[0].MengeBasis);
+                Assert.Equal(DateTime.Today, beleg.Positionen[0].Liefertermin);
+                Assert.Equal(10m, beleg.Positionen[1].MengeBasis);
+            }
+        }
     }
 }

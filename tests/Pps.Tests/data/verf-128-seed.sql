@@ -37,3 +37,13 @@ VALUES ('Kontokorrent', 'USER_AnlieferungTage', 2, 'AnlieferungTage', 2, -1, 0, 
 GO
 UPDATE ELBELORKontokorrent SET USER_AnlieferungTage = 2, USER_Nachlieferung = 0 WHERE Kto = 'D100'
 GO
+ALTER TABLE ELBELORArtikelKunden ADD USER_RessourcenVariante varchar(20)
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitVorbestellt smallint
+GO
+ALTER TABLE ELBELORArtikel ADD USER_OCDate datetime
+GO
+-- 101's batch-stock clause reads the account characteristics' untyped limits (088/sql has only the typed ones)
+ALTER TABLE abaArtikelAnalysenMerkmaleKto ADD ToleranzAbsolutMin varchar(255)
+GO
+ALTER TABLE abaArtikelAnalysenMerkmaleKto ADD ToleranzAbsolutMax varchar(255)
