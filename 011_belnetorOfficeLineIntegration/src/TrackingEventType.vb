@@ -30,4 +30,6 @@ Public Enum TrackingEventType As Int16
     Rueckmeldung = Produktion
     Einlagerung = Lager
     MdeInventurZaehllistePalette = Inventur
+    ' the name the pallet import (125) gives it
+    ImportPalette = Import
 End Enum

@@ -17,6 +17,8 @@ Public Class UIEnum
         ' the names 124 and 171 give the address and sales-plan imports
         UIAdressen = SECURITY_APP_UI_ADRESSEN
         Absatzplanung = SECURITY_APP_UI_ABSATZ
+        ' the name 125 gives the pallet import
+        IC_FIBU_WARENWIRTSCHAFT_WAWI_GUI_DLS_11_UI_PALETTEN = SECURITY_APP_UI_PALETTEN
 
         SECURITY_APP_UI_CUSTOM = 99
     End Enum

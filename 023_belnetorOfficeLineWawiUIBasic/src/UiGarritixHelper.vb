@@ -28,6 +28,8 @@ Public Class UiGarritixHelper
         Kunden_Angelegt = belnetorUiAdressenKundeSaved
         Lieferanten_Angelegt = belnetorUiAdressenLieferantSaved
         Bankverbindungen_Angelegt = belnetorUiAdressenBankverbindungSaved
+        ' the name 125 gives its storage-place lookup
+        UiPalettenGarritixListUsualImport = belnetorUiPalettenenLookupLagerplatz
     End Enum
 
     ''' <summary>

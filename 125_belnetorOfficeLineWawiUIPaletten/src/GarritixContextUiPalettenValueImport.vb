@@ -6,6 +6,8 @@ Imports belnetor.OfficeLine.Wawi.UI.Paletten.BusinessLogic
 Partial Public Class GarritixContextUiPalettenValueImport
     Inherits GarritixContextEngine
 
+    Private ReadOnly _palettenImporter As PalettenImporter
+
     Private _errors As ApplicationStateInfo
 
     Private _rsUi As IGenericRecordset

@@ -169,7 +169,7 @@ Namespace BusinessLogic
         ''' <param name="importBelegjahr"></param>
         ''' <param name="importTransporteinheit"></param>
         ''' <returns></returns>
-        Public Function Initialize(man As Mandant, importdef As UiImportDefinition, silent As Boolean,
+        Public Overloads Function Initialize(man As Mandant, importdef As UiImportDefinition, silent As Boolean,
                                    importBelegjahr As Int16, importTransporteinheit As String) As Boolean
             ' A year of 0 or less, or the same year, keeps the year set by the first Initialize.
             ' Transporteinheit is taken as given; an empty value is ignored when pallets are

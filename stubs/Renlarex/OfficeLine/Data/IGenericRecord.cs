@@ -18,5 +18,7 @@ namespace Renlarex.OfficeLine.Data
         DateTime? GetNullableDateTime(string name);
         decimal? GetNullableDecimal(string name);
         bool IsDBNull(string name);
+        /// <summary>The raw value of a column (125 reads its staging rows through the record).</summary>
+        object GetValue(string name);
     }
 }
