@@ -59,6 +59,10 @@ namespace belnetor.RENROZO.Paletten
                 result.Positionen.Remove(clone); // Clone adds the copy to result: the print position stands in its place
                 foreach (var prop in typeof(PalettePosItem).GetProperties().Where(p => p.CanWrite && p.GetIndexParameters().Length == 0))
                     prop.SetValue(druckPos, prop.GetValue(clone));
+                druckPos.Chargen = new PalettePosChargeItemCollection();
+                foreach (var c in clone.Chargen) { var dc = new DruckPalettePosChargeItem(); foreach (var prop in typeof(PalettePosChargeItem).GetProperties().Where(p => p.CanWrite && p.GetIndexParameters().Length == 0)) prop.SetValue(dc, prop.GetValue(c)); druckPos.Chargen.Add(dc); }
+                druckPos.Seriennummern = new PalettePosSeriennummerItemCollection();
+                foreach (var s in clone.Seriennummern) { var ds = new DruckPalettePosSerienNrItem(); foreach (var prop in typeof(PalettePosSerienNummerItem).GetProperties().Where(p => p.CanWrite && p.GetIndexParameters().Length == 0)) prop.SetValue(ds, prop.GetValue(s)); druckPos.Seriennummern.Add(ds); }
                 result.Positionen.Add(druckPos);
             }
             result.LadungstraegerCol = palette.LadungstraegerCol.Clone();

@@ -10,6 +10,27 @@ namespace RenrozoPaletten.Tests
     {
         private static readonly string[] Plugins = { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.RealTimeData.dll" };
 
+        // RNZ-28: the print of pallet 340123450000001014 (AppLibrary call of the label print) writes a print job with
+        // the pallet, its position and batch C1 (expiry from the batch); read back, the job's pallet has the batch.
+        [Fact]
+        public void VersandeinheitDrucken_DruckjobMitPositionUndCharge()
+        {
+            var file = PalDatabase.NewFile();
+            string[] plugins = { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.Etikettierung.RealTimeData.dll" };
+            Assert.Equal(0, PalDatabase.Run(file, plugins, "call", "AppLibPrintFunctions", "VersandeinheitDrucken",
+                "_Versandeinheiten=340123450000001014:2026", "_Drucker=ZEBRA1", "_Bericht=PAL1", "_AnzahlEtiketten=1"));
+
+            Mandant man = PalDatabase.Open(file);
+            Assert.Equal(new System.DateTime(2026, 12, 31), man.MainDevice.ExecuteScalar<System.DateTime>("select Verfallsdatum from abaDruckPalettenPosChargen where DruckJobId = 1 and Charge = 'C1'", null));
+            var pm = new belnetor.Sage100.Wawi.RENROZO.Paletten.PalettenPrintManager();
+            pm.LoadDruckPaletten(man, 1);
+            var pal = Assert.Single(pm.DruckPaletten);
+            Assert.Equal("ZEBRA1", pal.Drucker);
+            var charge = Assert.Single(Assert.Single(pal.Positionen).Chargen);
+            Assert.Equal(40m, charge.Menge);
+            Assert.NotNull(man.MainDevice.ExecuteScalar<object>("select GedrucktDatum from abaPaletten where Versandeinheit = 340123450000001014", null));
+        }
+
         // RNZ-50: the shipping-unit dialog opens for a sales document type with shipping units (VLF), not for VSD,
         // and always for a manual capture.
         [Fact]
