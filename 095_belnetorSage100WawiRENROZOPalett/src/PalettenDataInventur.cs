@@ -106,8 +106,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                 sb.Append(" AND EXISTS(");
                 sb.Append("  SELECT 1 FROM abaPalettenPos tPPos WITH (ReadUncommitted)");
                 sb.Append("   INNER JOIN KHKIVBelegePositionen WITH (ReadUncommitted)");
-                sb.Append("    ON KHKIVBelegePositionen.Mandant = KHKIVBelege.Mandant");
-                sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = KHKIVBelege.ZaehllisteID");
+                sb.Append("    ON KHKIVBelegePositionen.Mandant = @Mandant");
+                sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = @ZaehllisteID");
                 sb.Append("    AND KHKIVBelegePositionen.Artikelnummer = tPPos.Artikelnummer");
                 sb.Append("    AND KHKIVBelegePositionen.AuspraegungID = tPPos.AuspraegungID");
                 sb.Append("    WHERE tPPos.Mandant = abaPaletten.Mandant");
@@ -146,8 +146,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                 sb.Append(" AND EXISTS(");
                 sb.Append("  SELECT 1 FROM abaPalettenPos tPPos WITH (ReadUncommitted)");
                 sb.Append("   INNER JOIN KHKIVBelegePositionen WITH (ReadUncommitted)");
-                sb.Append("    ON KHKIVBelegePositionen.Mandant = KHKIVBelege.Mandant");
-                sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = KHKIVBelege.ZaehllisteID");
+                sb.Append("    ON KHKIVBelegePositionen.Mandant = @Mandant");
+                sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = @ZaehllisteID");
                 sb.Append("    AND KHKIVBelegePositionen.Artikelnummer = tPPos.Artikelnummer");
                 sb.Append("    AND KHKIVBelegePositionen.AuspraegungID = tPPos.AuspraegungID");
                 sb.Append("    WHERE tPPos.Mandant = abaPaletten.Mandant");
