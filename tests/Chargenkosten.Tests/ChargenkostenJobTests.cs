@@ -248,10 +248,11 @@ namespace Chargenkosten.Tests
         }
 
         // CHK-06: the accounting hand-over of the finished production order FA 5001 (macro FibuUebergabe; 029's licence check
-        // answers true as written) takes the order's finished batch P-1 (finish report, type 6) with the order's cost unit; on this company it
-        // writes no posting row.
+        // answers true as written) takes the order's finished batch P-1 (finish report, type 6) with the order's cost unit and
+        // posts each cost type with an amount from F100 to its statistic account: work place 10 x 1.50, material 10 x 6.00,
+        // and the finished quantity 10 itself; the hand-over rows keep each posting's Tan.
         [Fact]
-        public void FibuUebergabe_TakesOrderBatchesWithCostUnit()
+        public void FibuUebergabe_PostsBatchCostsToCostUnit()
         {
             var db = NewPpsDatabase();
             using (var man = HostSession.Open(db))
@@ -263,7 +264,28 @@ namespace Chargenkosten.Tests
             }
             Assert.Equal(0, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
             using (var man = HostSession.Open(db))
+            {
+                var c = man.MainDevice.RealConnection;
+                var rows = c.Query("SELECT KontoSoll, KontoHaben, Betrag, Tan FROM ELBELORBuchungsjournal WHERE BelegNummer = '5001' ORDER BY KontoHaben").ToList();
+                Assert.Equal(new[] { "8910:15", "8920:60", "8990:10" }, rows.Select(r => (string)r.KontoHaben + ":" + Convert.ToDecimal(r.Betrag).ToString("0.##")).ToArray());
+                Assert.All(rows, r => Assert.Equal("F100", (string)r.KontoSoll));
+                Assert.Equal(rows.Select(r => (long)Convert.ToInt64(r.Tan)).ToArray<long>(), c.Query<long>("SELECT FibuTan FROM abaPPSFaBelegeFibu WHERE FaBelId = 5001 AND FibuTan > 0 ORDER BY KtoHaben").ToArray());
+            }
+        }
+
+        // CHK-06 rule: without statistic accounts every posting of the order fails, all are rolled back and no hand-over row is written.
+        [Fact]
+        public void FibuUebergabe_WithoutAccounts_PostsNothing()
+        {
+            var db = NewPpsDatabase();
+            using (var man = HostSession.Open(db))
+                man.MainDevice.RealConnection.Execute("DELETE FROM ELBELORMandanten WHERE Eigenschaft IN (250201004, 250201007, 250201038)");
+            Assert.Equal(0, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM ELBELORBuchungsjournal"));
                 Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaPPSFaBelegeFibu"));
+            }
         }
     }
 }

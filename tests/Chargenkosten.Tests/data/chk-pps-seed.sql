@@ -19,3 +19,6 @@ GO
 -- the production order FA 5001 (F-100, 10 pieces), finished on 2026-12-16, cost centre 4000, cost unit F100
 INSERT INTO ELBELORPpsFaBelege (Mandant, BelID, Artikelnummer, AuspraegungID, Sollmenge, Istmenge, Istendtermin, IstBeendet, Kostenstelle, Kostentraeger) VALUES (1, 5001, 'F-100', 0, 10, 10, '2026-12-16', -1, '4000', 'F100')
 GO
+-- the statistic accounts the FiBu hand-over credits per cost type (CHK-06): work place 8910, material 8920, finished quantity 8990
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250201004, 0, '*', '8910'), (1, 250201007, 0, '*', '8920'), (1, 250201038, 0, '*', '8990')
+GO
