@@ -103,6 +103,7 @@ namespace AppServer
         {
             var name = spec.Substring(0, spec.IndexOf('='));
             var file = Path.GetFullPath(spec.Substring(name.Length + 1));
+            GlobalDataConnectionProvider.Save(new DataConnection { Database = file });   // settings of an earlier run point elsewhere
             ConnectionsManager.Instance.AttachGlobalConnection(new DataConnection { Database = file });
             ConnectionsManager.Instance.DeleteConnection(name);
             ConnectionsManager.Instance.AddConnection(new DataConnection { Name = name, Database = file, ManId = mandant, OLDatabase = file, OLUser = user, OLPassword = "" });
