@@ -97,6 +97,32 @@ Partial Public Class ChargenFreigabeSql
     End Function
 
     ''' <summary>
+    ''' The pallets holding the batch on a position (Versandeinheit, Belegjahr), or their number (Anz) when count is set; with
+    ''' mitStatus only those whose FreigabeStatus is freigabeStatus. The values are filled in as in ChargenBaseClause.
+    ''' </summary>
+    Private Shared Function chargePalettenSelectIntern(ByVal man As Mandant, ByVal artikel As String, ByVal auspraegungId As Integer,
+                                                       ByVal charge As String, ByVal count As Boolean, ByVal mitStatus As Boolean,
+                                                       ByVal freigabeStatus As abaEnum.abaFREIGABE_STATUS) As Text.StringBuilder
+        Dim sql As New Text.StringBuilder(If(count, "SELECT COUNT(*) AS Anz", "SELECT abaPaletten.Versandeinheit, abaPaletten.Belegjahr"))
+        sql.Append(" FROM abaPaletten WITH(ReadUncommitted) WHERE abaPaletten.Mandant = @Mandant AND EXISTS(")
+        sql.Append(" SELECT 1 FROM abaPalettenPos WITH(ReadUncommitted) INNER JOIN abaPalettenPosChargen WITH(ReadUncommitted)")
+        sql.Append(" ON abaPalettenPosChargen.Mandant = abaPalettenPos.Mandant AND abaPalettenPosChargen.Versandeinheit = abaPalettenPos.Versandeinheit")
+        sql.Append(" AND abaPalettenPosChargen.Belegjahr = abaPalettenPos.Belegjahr AND abaPalettenPosChargen.StID = abaPalettenPos.StID")
+        sql.Append(" WHERE abaPalettenPos.Mandant = abaPaletten.Mandant AND abaPalettenPos.Versandeinheit = abaPaletten.Versandeinheit")
+        sql.Append(" AND abaPalettenPos.Belegjahr = abaPaletten.Belegjahr AND abaPalettenPos.Artikelnummer = @Artikelnummer")
+        sql.Append(" AND abaPalettenPos.AuspraegungID = @AuspraegungID AND abaPalettenPosChargen.Charge = @Charge)")
+        If mitStatus Then sql.Append(" AND abaPaletten.FreigabeStatus = @FreigabeStatus")
+
+        Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sql.ToString())
+        cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
+        cmd.AppendInParameter("Artikelnummer", GetType(String), artikel)
+        cmd.AppendInParameter("AuspraegungID", GetType(Integer), auspraegungId)
+        cmd.AppendInParameter("Charge", GetType(String), charge)
+        cmd.AppendInParameter("FreigabeStatus", GetType(Short), CShort(freigabeStatus))
+        Return New Text.StringBuilder(cmd.DynamicSql)
+    End Function
+
+    ''' <summary>
     ''' Returns the pallet keys, Versandeinheit and Belegjahr, for which this reason is active on
     ''' both the batch and the pallet.
     ''' </summary>

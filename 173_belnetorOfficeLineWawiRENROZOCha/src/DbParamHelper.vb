@@ -96,6 +96,29 @@ Public Class ChargenWareneinsatzSql
     Return man.MainDevice.GenericConnection.CreateSqlStringCommand(sb.ToString)
   End Function
 
+  ''' <summary>Fills the work table with where the batch went, for this connection and job: 025's procedure
+  ''' abaWareneinsatzFillChargenWareneinsatzOut, or ...InOut (mode 1) when inOutKombiniert, as 025's WareneinsatzData calls them.</summary>
+  Public Shared Function FillTableWareneinsatzOutNew2(ByVal man As Engine.Mandant, artikel As String, auspraegungId As Integer, charge As String, mitPpsRueck As Boolean, mitPaletten As Boolean, ByVal maxAnzahlPpsRueckmeldungen As Integer, noDetails As Boolean, jobId As Integer, rootCharge As String, level As Integer, parentId As Integer, maxLevel As Integer, inOutKombiniert As Boolean) As Renlarex.OfficeLine.Data.IGenericCommand
+    Dim cmd = CType(man.MainDevice, Renlarex.OfficeLine.Data.GenericDevice).GenericConnection.CreateStoredProcCommand(If(inOutKombiniert, "dbo.abaWareneinsatzFillChargenWareneinsatzInOut", "dbo.abaWareneinsatzFillChargenWareneinsatzOut"))
+    cmd.AppendInParameter("ConnID", GetType(Integer), man.MultiUserServiceMain.ConnectionId)
+    cmd.AppendInParameter("JobID", GetType(Integer), jobId)
+    cmd.AppendInParameter("Modus", GetType(Short), 1)
+    cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
+    cmd.AppendInParameter("Artikelnummer", GetType(String), artikel)
+    cmd.AppendInParameter("AuspraegungID", GetType(Integer), auspraegungId)
+    cmd.AppendInParameter("Charge", GetType(String), charge)
+    cmd.AppendInParameter("RootCharge", GetType(String), rootCharge)
+    cmd.AppendInParameter("Ebene", GetType(Integer), level)
+    cmd.AppendInParameter("MaxEbene", GetType(Integer), maxLevel)
+    cmd.AppendInParameter("ParentID", GetType(Integer), parentId)
+    cmd.AppendInParameter("StrukturID", GetType(Integer), 0)
+    cmd.AppendInParameter("MitPps", GetType(Short), If(mitPpsRueck, 1, 0))
+    cmd.AppendInParameter("MaxAnzahlRueckmeldungen", GetType(Integer), maxAnzahlPpsRueckmeldungen)
+    cmd.AppendInParameter("MitPaletten", GetType(Short), If(mitPaletten, 1, 0))
+    cmd.AppendInParameter("Kumuliert", GetType(Short), If(noDetails, 1, 0))
+    Return cmd
+  End Function
+
   ''' <summary>Erstellt das Select-Statement für die Summierung der ausgewählten Daten in der Ergebnistabelle</summary>
   ''' <returns>Erstellen der SELECT-Anweisung für die Summierung der ausgewählten Daten in der Ergebnistabelle.</returns>
   ''' <remarks>#64781</remarks>

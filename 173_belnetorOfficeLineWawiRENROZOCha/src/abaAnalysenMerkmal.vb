@@ -101,7 +101,7 @@ Public Class abaAnalysenMerkmal
         End Get
         Set(ByVal value As Integer)
             If value <> _size Then
-                Dim max As Integer = AnalyseGetMaxFieldSize(_man)
+                Dim max As Integer = BasicFunctions.AnalyseGetMaxFieldSize(_man)
                 If value > max Then
                     Throw New System.ApplicationException( _
                               String.Format(My.Resources.NLS_MaxFieldLength, max))

@@ -10,4 +10,22 @@ Partial Public Class abaEnum
         abaCharge_FreigeschaltetImPool = 250203952
     End Enum
 
+    ''' <summary>Settings 250203896 (flag the open item of a delivery by the release state of its batches) and 250203897 (clear
+    ''' the flag again), which BasicFunctions.SetStatusOffenerPosten(Reverse) read: 0 off, then the options in the order both
+    ''' versions list them (086's ChargenConstants numbers the same settings: one state, another, either, all but one).</summary>
+    Public Enum FreigabeStatusPelriroOpKlaerung
+        Deaktiviert = 0
+        Freigeschaltet = 1
+        Gesperrt = 2
+        FreigeschaltetOderGesperrt = 3
+        Automatik = 4
+    End Enum
+
+    Public Enum FreigabeStatusPelriroOpKlaerungReverse
+        Deaktiviert = 0
+        Freigeschaltenauslagern = 1
+        Gesperrtauslagern = 2
+        EntweederGesperrtOderFreigeschaltenauslagern = 3
+    End Enum
+
 End Class

@@ -170,7 +170,7 @@ Public Class abaSollCharge
         ' The unit is the article's base unit, not a batch column, so it is set even when no batch
         ' row was found.
         Dim artHelper = New ArtikelHelperOL(_man, FaBelegPosition.RessourceNummer,
-        FaBelegPosition.AuspraegungsHandle, New [Shared].ApplicationStateInfo)
+        FaBelegPosition.AuspraegungsHandle, New Renlarex.OfficeLine.Shared.ApplicationStateInfo)
         _mengeneinheit = artHelper.Basismengeneinheit
     End Sub
 

@@ -42,13 +42,16 @@ namespace Renlarex.Core.MultiUser
         public string Atom { get; }
         public SemaphoreLockMode LockMode { get; }
         /// <summary>True when another connection holds the semaphore; LockUser names it.</summary>
-        public bool Failed { get; }
+        public bool Failed { get; internal set; }
         public string LockUser { get; }
         /// <summary>Who holds the semaphore, as a message for the user.</summary>
         public string LockDescription => Failed ? Name + " " + Atom + " wird von " + LockUser + " bearbeitet." : string.Empty;
         public bool Disposed { get; private set; }
         internal int _ownerId;
         internal string LockUserName;
+
+        /// <summary>Tries again to take a semaphore that failed (173 asks the user to retry); Failed tells the outcome.</summary>
+        public void Retry() { if (Failed) _owner.Retry(this); }
 
         /// <summary>Gives the semaphore back (as Dispose).</summary>
         public void Release() => Dispose();
@@ -94,6 +97,17 @@ namespace Renlarex.Core.MultiUser
                 holders.Add(s);
                 return s;
             }
+        }
+
+        internal void Retry(Semaphore s)
+        {
+            var again = AquireSemaphore(s.Name, s.Atom, s.LockMode);
+            if (again.Failed) return;
+            lock (Lock) Held[_database + "|" + s.Name + "|" + s.Atom].Remove(again);
+            s.Failed = false;
+            s._ownerId = ConnectionId;
+            s.LockUserName = UserName;
+            lock (Lock) Held[_database + "|" + s.Name + "|" + s.Atom].Add(s);
         }
 
         internal void Release(Semaphore s)

@@ -140,6 +140,8 @@ namespace Renlarex.OfficeLine.Data
     {
         string CommandText { get; set; }
         void AppendInParameter(string name, Type type, object value);
+        /// <summary>A parameter of a declared size (173); the database takes the value as it is.</summary>
+        void AppendInParameter(string name, Type type, int size, object value);
         void AppendOutParameter(string name, Type type);
         object GetParameterValue(string name);
         IDbCommand DbCommand { get; }
@@ -148,6 +150,8 @@ namespace Renlarex.OfficeLine.Data
         object ExecuteScalar();
         /// <summary>The command text with each @parameter replaced by its value as a SQL literal.</summary>
         string DynamicSql { get; }
+        /// <summary>What kind of statement the command is (173 marks its inserts); the stand-in runs every kind alike.</summary>
+        GenericCommandBehaviour Behaviour { get; set; }
     }
 
     public interface IGenericReader : IDataReader, IGenericRecord
@@ -222,6 +226,9 @@ namespace Renlarex.OfficeLine.Data
             return cmd;
         }
 
+        /// <summary>A command that runs the stored procedure of that name (173, 015).</summary>
+        public IGenericCommand CreateStoredProcCommand(string name) => CreateCommand(GenericCommandType.StoredProcedure, name, true);
+
         internal IDbCommand NewCommand(string sql)
         {
             var cmd = Connection.CreateCommand();
@@ -276,6 +283,7 @@ namespace Renlarex.OfficeLine.Data
         }
 
         public string CommandText { get => _cmd.CommandText; set => _cmd.CommandText = value; }
+        public GenericCommandBehaviour Behaviour { get; set; }
 
         public IDbCommand DbCommand
         {
@@ -287,6 +295,7 @@ namespace Renlarex.OfficeLine.Data
         }
 
         public void AppendInParameter(string name, Type type, object value) => GenericDevice.AddParameter(_cmd, name.TrimStart('@'), value);
+        public void AppendInParameter(string name, Type type, int size, object value) => AppendInParameter(name, type, value);
 
         public void AppendOutParameter(string name, Type type)
         {

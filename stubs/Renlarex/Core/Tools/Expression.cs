@@ -14,6 +14,9 @@ namespace Renlarex.Core.Tools
             return position <= parts.Length ? parts[position - 1] : string.Empty;
         }
 
+        /// <summary>Item <paramref name="position"/> (from 1) of a list (the document types of Belegarten.BelegartenList, 019/173).</summary>
+        public static string Parse(System.Collections.Generic.IEnumerable<string> items, int position) => Parse(string.Join(";", items), position);
+
         /// <summary>The value of parameter <paramref name="name"/> in a text "name:=value;name2:=value2"; <paramref name="defaultValue"/> when it is not there.</summary>
         public static string GetParameter(string expression, string name, string defaultValue = "")
         {

@@ -126,12 +126,26 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Appends a bill-of-materials element for the article with the base quantity and returns it.</summary>
         public BelegStueckliste InitializeStuecklistenelement(string artikelnummer, int auspraegungsHandle, decimal mengeBasis)
         {
-            var element = new BelegStueckliste { Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle };
+            var element = new BelegStueckliste { Parent = this, Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle };
             Stueckliste.Add(element);
             return element;
         }
 
         public void RefreshStatusmengen() { }
+
+        /// <summary>Sets the stock places from the bin proposals of the article (Lagerzuordnung): a purchase receives on the
+        /// article's bin, a sale takes from the bins that hold it (173).</summary>
+        public void SetLagerplatzzuordnung(bool mitBestand)
+            => Lagerplatz = Lagerzuordnen(Parent.Mandant, Artikelnummer, AuspraegungsHandle, MengeBasis, Erfassungsart);
+
+        internal static LagerPositionCollection Lagerzuordnen(Mandant mandant, string artikelnummer, int auspraegung, decimal mengeBasis, Erfassungsart erfassungsart)
+        {
+            var result = new LagerPositionCollection();
+            foreach (var p in new Lagerzuordnung(mandant, DateTime.Today).ErstellePlatzvorschlaege(artikelnummer, auspraegung, mengeBasis,
+                         erfassungsart == Erfassungsart.Einkauf ? Lagerwirkung.Zugang : Lagerwirkung.Abgang))
+                result.Add(new LagerPosition { PlatzHandle = p.PlatzHandle, Menge = p.MengeLager, MengeBasis = p.MengeLager });
+            return result;
+        }
 
         /// <summary>Books the whole quantity on the one stock place.</summary>
         /// <summary>A bin that may be unset (none: 0).</summary>

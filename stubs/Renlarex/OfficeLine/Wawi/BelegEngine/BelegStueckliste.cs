@@ -57,5 +57,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Hauptartikelgruppe { get; set; } = string.Empty;
         public string Vaterartikelgruppe { get; set; } = string.Empty;
         public decimal MengeBasisLoad => MengeBasis;
+        // the replenishment time of the component (173 keeps it here)
+        public short Kontocode { get; set; }
+
+        /// <summary>Sets the stock places from the bin proposals of the component, as BelegPosition.SetLagerplatzzuordnung (173).</summary>
+        public void SetLagerplatzzuordnung()
+            => Lagerplatz = BelegPosition.Lagerzuordnen(Parent.Parent.Mandant, Artikelnummer, AuspraegungsHandle, MengeBasis, Parent.Erfassungsart);
     }
 }

@@ -36,6 +36,11 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions
             if (source.SeriennummernEintraege != null) foreach (var s in source.SeriennummernEintraege) target.SeriennummernEintraege.Add(s.Clone());
         }
     
+        /// <summary>The stock of the article on the bin (ELBELORLagerplatzbestaende, all batches).</summary>
+        public static decimal GetArtikelLagerplatzBestand(Mandant mandant, string artikelnummer, int auspraegungId, int platzHandle)
+            => mandant.MainDevice.Lookup.Sum("Bestand", "ELBELORLagerplatzbestaende", "Mandant = " + mandant.Id + " AND Artikelnummer = "
+                                             + Renlarex.Core.Tools.SqlStrings.ToSqlString(artikelnummer) + " AND AuspraegungID = " + auspraegungId + " AND PlatzID = " + platzHandle);
+
         /// <summary>Dates the central stock movement log of a job. The stand-in keeps no movement log besides the
         /// bookings themselves (ELBELORLagerplatzbuchungen), so there is nothing to date.</summary>
         public static void UpdateDatumLagerBewegungsProtokoll(Mandant mandant, int jobHandle, DateTime datum)
