@@ -2236,18 +2236,6 @@ ALTER TABLE ELBELORVKBelegePositionen ADD USER_VerleihBuchungID int NULL
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD USER_VerleihBuchungID int NULL
 GO
-CREATE TABLE ELBELORBuchungssitzungen (
-    Mandant smallint NOT NULL,
-    Handle int NOT NULL,
-    Periode int NULL,
-    Bezeichnung varchar(255) NULL,
-    Datum datetime NULL,
-    Journal smallint NULL,
-    Benutzer varchar(255) NULL,
-    IstOffen smallint NULL,
-    PRIMARY KEY (Mandant, Handle)
-)
-GO
 CREATE TABLE ELBELORBuchungsjournal (
     Mandant smallint NOT NULL,
     Tan int NOT NULL,
@@ -3350,8 +3338,9 @@ ALTER TABLE ELBELORPpsRessourcenPositionen ADD SollEinzelpreis decimal(21,8) NUL
 GO
 ALTER TABLE ELBELORPpsRessourcenPositionen ADD PlatzID int NULL
 GO
--- 108 (additional costs' accruals): the posting-entry sessions it looks its session up in
+-- 108 (additional costs' accruals): the posting-entry sessions it looks its session up in (the accounting's Sitzung writes them)
 CREATE TABLE ELBELORBuchungserfassungSitzungen (
     Mandant smallint NOT NULL, Sitzung int NOT NULL, Typ smallint NULL, Periode int NULL, Benutzer varchar(50) NULL,
-    Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, PRIMARY KEY (Mandant, Sitzung))
+    Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, Journal smallint NULL, IstOffen smallint NULL,
+    PRIMARY KEY (Mandant, Sitzung))
 GO

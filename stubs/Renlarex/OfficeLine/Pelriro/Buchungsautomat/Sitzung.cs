@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host: a booking session of the accounting (Renlarex.OfficeLine.Pelriro.Buchungsautomat.Sitzung),
-// a row of ELBELORBuchungssitzungen; GetCurrentHandle reuses the open session of the same period and name or opens one.
+// a row of ELBELORBuchungserfassungSitzungen (the table 108 looks its sessions up in); GetCurrentHandle reuses the open session of the same period and name or opens one.
 using System;
 using Renlarex.OfficeLine.Engine;
 
@@ -13,12 +13,12 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
 
         public int GetCurrentHandle(int periode, string bezeichnung, DateTime datum, int journal, int typ, string benutzer, bool anlegen, bool exklusiv)
         {
-            var h = Convert.ToInt32(Transaktion.Scalar(_man, "SELECT COALESCE(MAX(Handle), 0) FROM ELBELORBuchungssitzungen WHERE Mandant = @m AND Periode = @p AND Bezeichnung = @b AND IstOffen = -1",
+            var h = Convert.ToInt32(Transaktion.Scalar(_man, "SELECT COALESCE(MAX(Sitzung), 0) FROM ELBELORBuchungserfassungSitzungen WHERE Mandant = @m AND Periode = @p AND Bezeichnung = @b AND IstOffen = -1",
                 ("m", _man.Id), ("p", periode), ("b", bezeichnung)));
             if (h > 0 || !anlegen) return h;
             h = _man.MainDevice.GetTan("Buchungssitzung", _man.Id);
-            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungssitzungen (Mandant, Handle, Periode, Bezeichnung, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @p, @b, @d, @j, @u, -1)",
-                ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
+            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungserfassungSitzungen (Mandant, Sitzung, Typ, Periode, Bezeichnung, Buchungsdatum, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @t, @p, @b, @d, @d, @j, @u, -1)",
+                ("m", _man.Id), ("h", h), ("t", typ), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
             return h;
         }
 
@@ -26,8 +26,8 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         public int GetNewHandle(int periode, string bezeichnung, DateTime datum, int journal, int typ, string benutzer)
         {
             var h = _man.MainDevice.GetTan("Buchungssitzung", _man.Id);
-            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungssitzungen (Mandant, Handle, Periode, Bezeichnung, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @p, @b, @d, @j, @u, -1)",
-                ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
+            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungserfassungSitzungen (Mandant, Sitzung, Typ, Periode, Bezeichnung, Buchungsdatum, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @t, @p, @b, @d, @d, @j, @u, -1)",
+                ("m", _man.Id), ("h", h), ("t", typ), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer));
             return h;
         }
 
@@ -35,8 +35,8 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         public int GetNewHandle(int periode, string bezeichnung, DateTime datum, int journal, int typ, string benutzer, bool offen)
         {
             var h = _man.MainDevice.GetTan("Buchungssitzung", _man.Id);
-            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungssitzungen (Mandant, Handle, Periode, Bezeichnung, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @p, @b, @d, @j, @u, @o)",
-                ("m", _man.Id), ("h", h), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer), ("o", offen ? -1 : 0));
+            Transaktion.Exec(_man, "INSERT INTO ELBELORBuchungserfassungSitzungen (Mandant, Sitzung, Typ, Periode, Bezeichnung, Buchungsdatum, Datum, Journal, Benutzer, IstOffen) VALUES (@m, @h, @t, @p, @b, @d, @d, @j, @u, @o)",
+                ("m", _man.Id), ("h", h), ("t", typ), ("p", periode), ("b", bezeichnung), ("d", datum), ("j", journal), ("u", benutzer), ("o", offen ? -1 : 0));
             return h;
         }
 
