@@ -48,6 +48,8 @@ CREATE TABLE abaArtikelAnalysenMerkmaleKto (
     SollwertDate datetime NULL,
     ToleranzAbsolutMinDate datetime NULL,
     ToleranzAbsolutMaxDate datetime NULL,
+    ToleranzAbsolutMin varchar(255) NULL,
+    ToleranzAbsolutMax varchar(255) NULL,
     AnalyseIntervallModus smallint NULL,
     PflichtwertModus smallint NULL,
     Bezeichnung varchar(255) NULL,

@@ -3,15 +3,9 @@ ALTER TABLE ELBELORArtikel ADD USER_Nachlieferung smallint
 GO
 ALTER TABLE ELBELORArtikel ADD USER_AnnahmeschlussWochentag smallint
 GO
-ALTER TABLE ELBELORLagerorte ADD USER_VerfuegbarkeitTransportzeit int
-GO
 ALTER TABLE ELBELORVKBelege ADD USER_OCDate datetime
 GO
-ALTER TABLE ELBELORVKBelegePositionen ADD USER_OCDate datetime
-GO
 UPDATE ELBELORArtikel SET USER_Nachlieferung = 0, USER_AnnahmeschlussWochentag = 0 WHERE Artikelnummer = 'A-100'
-GO
-ALTER TABLE ELBELORLagerorte ADD USER_BeruecksichtigungInVerfuegbarkeit smallint
 GO
 -- the article's fields as the ERP registers them for class "Artikel" (109's ArtikelItem reads them by it)
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
@@ -39,11 +33,3 @@ UPDATE ELBELORKontokorrent SET USER_AnlieferungTage = 2, USER_Nachlieferung = 0 
 GO
 ALTER TABLE ELBELORArtikelKunden ADD USER_RessourcenVariante varchar(20)
 GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitVorbestellt smallint
-GO
-ALTER TABLE ELBELORArtikel ADD USER_OCDate datetime
-GO
--- 101's batch-stock clause reads the account characteristics' untyped limits (088/sql has only the typed ones)
-ALTER TABLE abaArtikelAnalysenMerkmaleKto ADD ToleranzAbsolutMin varchar(255)
-GO
-ALTER TABLE abaArtikelAnalysenMerkmaleKto ADD ToleranzAbsolutMax varchar(255)

@@ -50,6 +50,17 @@ ALTER TABLE ELBELORKontokorrent ADD USER_Teilmengenlieferung smallint
 GO
 ALTER TABLE ELBELORKontokorrent ADD USER_LieferungChargenrein smallint
 GO
+-- the warehouse, order-confirmation-date and pre-order fields of availability (verf-128-seed.sql and verf-task-seed.sql fill them)
+ALTER TABLE ELBELORLagerorte ADD USER_VerfuegbarkeitTransportzeit int
+GO
+ALTER TABLE ELBELORLagerorte ADD USER_BeruecksichtigungInVerfuegbarkeit smallint
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD USER_OCDate datetime
+GO
+ALTER TABLE ELBELORArtikel ADD USER_OCDate datetime
+GO
+ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitVorbestellt smallint
+GO
 -- today's available quantity per variant (USER_MengeVerfuegbarHeute); A-100 is due for recalculation
 ALTER TABLE ELBELORArtikelVarianten ADD USER_MengeVerfuegbarHeute decimal(21,8)
 GO

@@ -1,14 +1,4 @@
 -- the scheduled availability tasks (007/103, TASK-13…15), loaded after verf-seed.sql: warehouse 1 counts for availability, 40 pieces of A-100 on stock
-ALTER TABLE ELBELORLagerorte ADD USER_VerfuegbarkeitTransportzeit int
-GO
-ALTER TABLE ELBELORLagerorte ADD USER_BeruecksichtigungInVerfuegbarkeit smallint
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD USER_OCDate datetime
-GO
-ALTER TABLE ELBELORArtikel ADD USER_OCDate datetime
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitVorbestellt smallint
-GO
 INSERT INTO ELBELORLagerorte (Lagerkennung, Mandant, Bezeichnung, IstSperrlager, USER_VerfuegbarkeitTransportzeit, USER_BeruecksichtigungInVerfuegbarkeit) VALUES ('L1', 1, 'Hauptlager', 0, 0, -1)
 GO
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, IstGesperrt) VALUES (1, 1, 'L1', 'L1-01', 0)
