@@ -5,7 +5,7 @@ Public Class FleischAtrCollection
 
 
     Public Sub Merge(ByVal items As FleischAtrCollection)
-        For Each item In items
+        For Each item As FleischAtr In items
             Merge(item)
         Next
     End Sub
@@ -26,7 +26,7 @@ Public Class FleischAtrCollection
 
     Public Function Clone() As FleischAtrCollection
         Dim coll As New FleischAtrCollection
-        For Each item In Me
+        For Each item As FleischAtr In Me
             coll.Add(item.Clone)
         Next
         Return coll

@@ -26,7 +26,7 @@ Public Class addressElementTypeCollection
     ''' </summary>
     Public Function Clone() As addressElementTypeCollection
         Dim result As New addressElementTypeCollection
-        For Each item In Me
+        For Each item As addressElementType In Me
             result.Add(New addressElementType With {.City = item.City, .Country = item.Country, .State = item.State, .Zip = item.Zip})
         Next
         Return result
@@ -38,7 +38,7 @@ Public Class addressElementTypeCollection
     ''' added entry takes part in the later checks.
     ''' </summary>
     Public Sub Merge(ByVal list As addressElementTypeCollection)
-        For Each mitem In list
+        For Each mitem As addressElementType In list
             Dim currentItem = (From item In Me Where item.City = mitem.City And item.Country = mitem.Country And item.State = mitem.State And item.Zip = mitem.Zip).FirstOrDefault
             If currentItem Is Nothing Then
                 Me.Add(New addressElementType With {.City = mitem.City, .Country = mitem.Country, .State = mitem.State, .Zip = mitem.Zip})
@@ -51,14 +51,14 @@ Public Class addressElementTypeCollection
     ''' </summary>
     Public Shared Function FromOrtederAufzucht(ByVal items As addressElementType_Schema_Fleisch_2017_OrtederAufzucht()) As addressElementTypeCollection
         Dim result As New addressElementTypeCollection
-        For Each item In items
+        For Each item As addressElementType_Schema_Fleisch_2017_OrtederAufzucht In items
             result.Add(addressElementType.FromOrtederAufzucht(item))
         Next
         Return result
     End Function
     Public Function ToOrtederAufzucht() As addressElementType_Schema_Fleisch_2017_OrtederAufzucht()
         Dim result As New List(Of addressElementType_Schema_Fleisch_2017_OrtederAufzucht)
-        For Each item In Me
+        For Each item As addressElementType In Me
             result.Add(item.ToOrtederAufzucht)
         Next
         Return result.ToArray()
@@ -66,14 +66,14 @@ Public Class addressElementTypeCollection
 
     Public Shared Function FromOrtederVorverarbeitung(ByVal items As addressElementType_Schema_Fleisch_2017_OrtederVorverarbeitung()) As addressElementTypeCollection
         Dim result As New addressElementTypeCollection
-        For Each item In items
+        For Each item As addressElementType_Schema_Fleisch_2017_OrtederVorverarbeitung In items
             result.Add(addressElementType.FromOrtederVorverarbeitung(item))
         Next
         Return result
     End Function
     Public Function ToOrtederVorverarbeitung() As addressElementType_Schema_Fleisch_2017_OrtederVorverarbeitung()
         Dim result As New List(Of addressElementType_Schema_Fleisch_2017_OrtederVorverarbeitung)
-        For Each item In Me
+        For Each item As addressElementType In Me
             result.Add(item.ToOrtederVorverarbeitung)
         Next
         Return result.ToArray()

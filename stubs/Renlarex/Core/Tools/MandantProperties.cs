@@ -88,6 +88,8 @@ namespace Renlarex.Core.Tools
 
         public short GetInt16(int id) => Get(id, 0);
 
+        public string GetString(int id) => ConversionHelper.ToString(_manager.GetValue(id));
+
         public int GetInt32(int id)
         {
             var v = _manager.GetValue(id);

@@ -22,6 +22,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Name2 { get; set; }
         public string LieferZusatz { get; set; }
         public string LieferLand { get; set; }
+        public string LieferLandValue => LieferLand ?? string.Empty;
         public string Matchcode { get; set; }
         public string EMail { get; set; }
         public string EMailValue => EMail ?? string.Empty;
