@@ -22,7 +22,9 @@ namespace Renlarex.Core.MultiUser
         SingleUserAccess = Exclusive,
         /// <summary>Exclusive; a second holder fails at once.</summary>
         ExclusiveWithoutWait = 6,
-        WriteExclusive = Exclusive
+        WriteExclusive = Exclusive,
+        // the name the batch XML jobs (051) use
+        Standard = Lock
     }
 
     public class Semaphore : IDisposable
