@@ -14,7 +14,7 @@ Public Class XMLContentExportData
     ''' <summary>
     ''' Property key under which the export folder is read from the all-users properties.
     ''' </summary>
-    Public Const ManPropExportXMLPath As Integer = &HEE37EBD '250203837
+    Public Const ManPropExportXMLPath As Integer = &HEE9CEBD '250203837
 
     Public Shared Function GetXMLContenExportInsertCommand(ByVal man As Engine.Mandant, xContent As XMLContentExport) As IGenericCommand
         Dim sb As New StringBuilder("INSERT INTO abaChargeXMLExport (ExportDateiname, ExportDatumUhrzeit, ExportBenutzer, Mandant, SupplierCode, Artikel, AuspraegungId, Charge, WEArtikel, WEAuspraegungId, WECharge, XMLInhalt, UploadDatumUhrzeit, UploadStatus)")
@@ -278,7 +278,7 @@ Public Class XMLContentImportData
     ''' Property key under which the import folder is read from the all-users properties, when
     ''' no folder is passed to Import.
     ''' </summary>
-    Public Const ManPropImportXMLPath As Integer = &HEE37EBE '250203838
+    Public Const ManPropImportXMLPath As Integer = &HEE9CEBE '250203838
 
 #End Region
 

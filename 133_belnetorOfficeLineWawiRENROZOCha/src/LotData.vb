@@ -82,12 +82,12 @@ Public Class LotData
 
       ' These values are stored in their text form via ToString, so renaming their members
       ' changes what is written.
-      cmd.AppendInParameter("TeilstueckTierart", GetType(String), lot.FleischAttributes(0).TeilstueckTierart.ToString)
-      cmd.AppendInParameter("Tierart", GetType(String), lot.FleischAttributes(0).Tierart.ToString)
+      cmd.AppendInParameter("TeilstueckTierart", GetType(String), lot.FleischAttributes(0).TeilstueckTierart.Value.ToString)
+      cmd.AppendInParameter("Tierart", GetType(String), lot.FleischAttributes(0).Tierart.Value.ToString)
 
       cmd.AppendInParameter("TeilstueckTag", GetType(String), lot.FleischAttributes(0).TeilstueckTag.ToString)
       cmd.AppendInParameter("TeilstueckWert", GetType(String), lot.FleischAttributes(0).TeilstueckValue)
-      cmd.AppendInParameter("LandDerAufzucht", GetType(String), lot.FleischAttributes(0).LandDerAufzucht.ToString)
+      cmd.AppendInParameter("LandDerAufzucht", GetType(String), lot.FleischAttributes(0).LandDerAufzucht.Value.ToString)
 
       cmd.AppendInParameter("RegionDerAufzuchtTag", GetType(String), lot.FleischAttributes(0).RegionDerAufzuchtTag.ToString)
       cmd.AppendInParameter("RegionDerAufzuchtWert", GetType(String), lot.FleischAttributes(0).RegionDerAufzuchtValue)
