@@ -30,12 +30,27 @@ namespace RenlarexHost
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
             // the booking automat's transaction events (184): Tan=<n>, a reversal's new number Tan2=<n>; the deleted
-            // transaction comes without its booking (deleted from the journal)
-            if (args.TryGetValue("Tan", out var tanText) && (id == L.TransaktionDelete || id == L.TransaktionReverse))
+            // transaction comes without its booking (deleted from the journal); the booking events (Buchung*, TransaktionPost
+            // [Post=0], TransaktionUpdate) come with the saved booking Tan
+            if (args.TryGetValue("Tan", out var tanText))
             {
                 var tan = int.Parse(tanText, CultureInfo.InvariantCulture);
-                return id == L.TransaktionReverse ? (GarritixContextEngine)new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTanTan2(man, id, tan, args.TryGetValue("Tan2", out var tan2) ? int.Parse(tan2, CultureInfo.InvariantCulture) : 0)
-                                                  : new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man), tan);
+                if (id == L.TransaktionDelete || id == L.TransaktionReverse)
+                    return id == L.TransaktionReverse ? (GarritixContextEngine)new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTanTan2(man, id, tan, args.TryGetValue("Tan2", out var tan2) ? int.Parse(tan2, CultureInfo.InvariantCulture) : 0)
+                                                      : new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man), tan);
+                // one loaded booking for the events of one run (A+B), as the host keeps it while it is worked on
+                if (Booking.Man != man || Booking.Tan != tan) Booking = (man, tan, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man));
+                var ta = Booking.Ta;
+                if ((id.ToString().StartsWith("Buchung", StringComparison.Ordinal) || id == L.TransaktionPost || id == L.TransaktionUpdate) && ta.Buchung == null && !ta.Load(tan))
+                    throw new ArgumentException("booking " + tan + " not found");
+                switch (id)
+                {
+                    case L.BuchungBeforeSave: case L.BuchungAfterSave: case L.BuchungLoad: return new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextBuchungTan(man, id, ta.Buchung, tan);
+                    case L.BuchungConfirm: return new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextBuchungErrors(man, id, ta.Buchung, man.ApplicationStateInfo);
+                    case L.BuchungClear: return new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextBuchung(man, id, ta.Buchung);
+                    case L.TransaktionPost: return new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionBuchungTanPost(man, id, ta, ta.Buchung, tan, !args.TryGetValue("Post", out var post) || post != "0");
+                    case L.TransaktionUpdate: return new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionBuchungTan(man, id, ta, ta.Buchung, tan);
+                }
             }
             // the inventory events (074, 020): ZaehlisteId=<count list>, the take-over on today's count date
             if (args.TryGetValue("ZaehlisteId", out var zl))
@@ -323,6 +338,8 @@ namespace RenlarexHost
         }
 
         internal static DataContainer PrintContainer;
+
+        private static (Mandant Man, int Tan, Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion Ta) Booking;
 
         /// <summary>After the handlers: a save event that passed saves the document; the document is printed.</summary>
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)

@@ -2236,7 +2236,7 @@ ALTER TABLE ELBELORVKBelegePositionen ADD USER_VerleihBuchungID int NULL
 GO
 ALTER TABLE ELBELOREKBelegePositionen ADD USER_VerleihBuchungID int NULL
 GO
-CREATE TABLE ELBELORBuchungsjournal (
+CREATE TABLE ELBELORBuchungserfassung (
     Mandant smallint NOT NULL,
     Tan int NOT NULL,
     SitzungsHandle int NULL,
@@ -2253,6 +2253,13 @@ CREATE TABLE ELBELORBuchungsjournal (
     Attribut int NULL,
     PRIMARY KEY (Mandant, Tan)
 )
+GO
+-- the bookings as the journal lists them (read by the tests of 050, 066, 135)
+CREATE VIEW ELBELORBuchungsjournal AS SELECT * FROM ELBELORBuchungserfassung
+GO
+-- 108 (accruals): the booking entry's second table, whose user field the reversal stamps like the booking's
+CREATE TABLE ELBELORBuchungserfassungBG (
+    Mandant smallint NOT NULL, Tan int NOT NULL, PRIMARY KEY (Mandant, Tan))
 GO
 CREATE TABLE ELBELORKostenbuchungen (
     Mandant smallint NOT NULL,

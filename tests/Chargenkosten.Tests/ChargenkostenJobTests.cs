@@ -266,7 +266,7 @@ namespace Chargenkosten.Tests
             using (var man = HostSession.Open(db))
             {
                 var c = man.MainDevice.RealConnection;
-                var rows = c.Query("SELECT KontoSoll, KontoHaben, Betrag, Tan FROM ELBELORBuchungsjournal WHERE BelegNummer = '5001' ORDER BY KontoHaben").ToList();
+                var rows = c.Query("SELECT KontoSoll, KontoHaben, Betrag, Tan FROM ELBELORBuchungserfassung WHERE BelegNummer = '5001' ORDER BY KontoHaben").ToList();
                 Assert.Equal(new[] { "8910:15", "8920:60", "8990:10" }, rows.Select(r => (string)r.KontoHaben + ":" + Convert.ToDecimal(r.Betrag).ToString("0.##")).ToArray());
                 Assert.All(rows, r => Assert.Equal("F100", (string)r.KontoSoll));
                 Assert.Equal(rows.Select(r => (long)Convert.ToInt64(r.Tan)).ToArray<long>(), c.Query<long>("SELECT FibuTan FROM abaPPSFaBelegeFibu WHERE FaBelId = 5001 AND FibuTan > 0 ORDER BY KtoHaben").ToArray());
@@ -283,7 +283,7 @@ namespace Chargenkosten.Tests
             Assert.Equal(0, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
             using (var man = HostSession.Open(db))
             {
-                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM ELBELORBuchungsjournal"));
+                Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM ELBELORBuchungserfassung"));
                 Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaPPSFaBelegeFibu"));
             }
         }

@@ -25,6 +25,8 @@ namespace Zusatzkosten.Tests
     {
         private static readonly Lazy<string> Template = new Lazy<string>(() =>
         {
+            // the ERP's booleans (-1/0) for Dapper, as 029's handler registers them when the host opens a company
+            belnetor.Shared.Data.Bootstrap.BoostrapDapper();
             var file = Path.Combine(Path.GetTempPath(), "zk-template-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
@@ -325,6 +327,80 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(24m, Convert.ToDecimal(b.Buchungsbetrag));
                 Assert.True(Convert.ToInt32(b.FibuTan) > 0);
                 Assert.Equal(24m, c.QuerySingle<decimal>("SELECT SRueckstellungsbetrag FROM abaZusatzkostenRueckstellungen WHERE Kreditor = 'K200'"));
+            }
+        }
+
+        /// <summary>The company of zk-rueckstellung.sql with the freight accrual of EK 2 formed, and the carrier K200's invoice
+        /// booked against it (3800 to K200, 24.00) with its dissolution entered, as the booking entry does it: a capture
+        /// id on the booking, the carrier's open accruals read, the whole 24.00 dissolved (OP written off) into the capture
+        /// tables; the booking's Tan.</summary>
+        private static int CarrierInvoiceWithDissolution(string db)
+        {
+            HostSession.Seed(db, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "zk-rueckstellung.sql") });
+            using (var man = HostSession.Open(db))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                BelegZusatzkostenHelper.CreateRueckstellungen(man, beleg);
+                var ta = new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man);
+                ta.AddNew();
+                ta.Buchung.KontoSoll.Kontonummer = "3800";
+                ta.Buchung.KontoHaben.Kontonummer = "K200";
+                ta.Buchung.BuchungsBetrag = 24m;
+                ta.Buchung.BelegDatum = ta.Buchung.BuchungsDatum = new DateTime(2026, 12, 20);
+                ta.Buchung.Periode = 2026012;
+                var mgr = BasicFunctions.GetBuchungsManager(man, ta.Buchung);
+                mgr.CreateBuchungsErfassungsId();
+                mgr.ReadKreditorRueckstellungen(false);
+                mgr.CreateAufloesungsBuchungen(mgr.ZkRueckstellungenOp.Single().Id, 24m, new DateTime(2026, 12, 20), true);
+                var tan = ta.Update(true);
+                Assert.True(tan > 0);
+                mgr.SaveAufloesungsbuchungenToBuchungserfassung(tan);
+                return tan;
+            }
+        }
+
+        // ZK-04: saving the carrier's invoice with its accrual dissolution (host runner, BuchungBeforeSave+BuchungAfterSave on
+        // the booking) stops at the licence of the additional costs (app 10, refused): the after-save refuses with it, and
+        // the dissolution stays in the booking entry, not among the accrual bookings. Loading, confirming, clearing,
+        // posting and updating the booking pass and write nothing.
+        [Fact]
+        public void BuchungSave_DissolutionStopsAtLicence()
+        {
+            var db = NewDatabase();
+            var tan = CarrierInvoiceWithDissolution(db).ToString();
+            Assert.NotEqual(0, Run(db, "garritix", "BuchungBeforeSave+BuchungAfterSave", "Tan=" + tan));
+            Assert.Equal(0, Run(db, "garritix", "BuchungLoad+BuchungConfirm+BuchungClear+TransaktionPost+TransaktionUpdate", "Tan=" + tan));
+            using (var man = HostSession.Open(db))
+            {
+                var c = man.MainDevice.RealConnection;
+                Assert.Equal(0, c.QueryFirst<int>("SELECT COUNT(*) FROM abaZusatzkostenRueckstellungsBuchungen WHERE IstAufloesung <> 0"));
+                Assert.Equal(0, c.QueryFirst<int>("SELECT COUNT(*) FROM abaZusatzkostenRueckstellungen WHERE Kreditor = 'K200' AND (SRueckstellungsbetrag <> 24 OR IstAusgebucht <> 0)"));
+                var t = c.QuerySingle("SELECT Buchungsbetrag, IstOpAusbuchung, BuchungserfassungTan FROM tAbaZusatzkostenRueckstellungsBuchungen WHERE IstAufloesung <> 0");
+                Assert.Equal(24m, Convert.ToDecimal(t.Buchungsbetrag));
+                Assert.Equal(int.Parse(tan), Convert.ToInt32(t.BuchungserfassungTan));
+                Assert.True(c.QueryFirst<int>("SELECT USER_ZusatzkostenErfassungID FROM ELBELORBuchungserfassung WHERE Tan = @tan", new { tan }) > 0);
+            }
+        }
+
+        // ZK-04: reversing the carrier's booking (host runner, TransaktionReverse with the reversal's Tan; the loaded booking
+        // brings its entered accrual item) gives the reversal its own capture id and enters the accrual item under it.
+        [Fact]
+        public void TransaktionReverse_EntersReversalUnderNewCaptureId()
+        {
+            var db = NewDatabase();
+            var tan = CarrierInvoiceWithDissolution(db);
+            int tan2;
+            using (var man = HostSession.Open(db))
+                tan2 = new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man).Reverse(tan, 0, 2026012, 1, new DateTime(2026, 12, 21), new DateTime(2026, 12, 21), "S1");
+            Assert.True(tan2 > tan);
+            Assert.Equal(0, Run(db, "garritix", "TransaktionReverse", "Tan=" + tan, "Tan2=" + tan2));
+            using (var man = HostSession.Open(db))
+            {
+                var c = man.MainDevice.RealConnection;
+                var ids = c.Query<int>("SELECT USER_ZusatzkostenErfassungID FROM ELBELORBuchungserfassung WHERE Tan IN @t ORDER BY Tan", new { t = new[] { tan, tan2 } }).ToArray();
+                Assert.NotEqual(ids[0], ids[1]);
+                Assert.Equal(1, c.QueryFirst<int>("SELECT COUNT(*) FROM tAbaZusatzkostenRueckstellungen WHERE BuchungserfassungTan = @tan2 AND ZusatzkostenErfassungID = @id", new { tan2, id = ids[1] }));
             }
         }
     }

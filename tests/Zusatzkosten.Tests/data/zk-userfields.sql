@@ -37,3 +37,8 @@ ALTER TABLE ELBELOREKBelegarten ADD USER_UebernahmeZusatzkostenVorbeleg smallint
 GO
 ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeZusatzkostenVorbeleg smallint NULL
 GO
+-- the booking's user field that links it to its accrual dissolutions in the booking entry (ZK-04)
+ALTER TABLE ELBELORBuchungserfassung ADD USER_ZusatzkostenErfassungID int NULL
+GO
+ALTER TABLE ELBELORBuchungserfassungBG ADD USER_ZusatzkostenErfassungID int NULL
+GO

@@ -1,7 +1,8 @@
 // Stand-in for the Renlarex host: the booking automat of the accounting (Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion).
-// Update writes the booking (ELBELORBuchungsjournal) with its cost bookings (ELBELORKostenbuchungen) and open items
+// Update writes the booking (ELBELORBuchungserfassung, its user fields USER_… in its columns) with its cost bookings (ELBELORKostenbuchungen) and open items
 // (ELBELOROffenePosten) under a new transaction number (Tan) and returns it, 0 with the reasons in Mandant.ApplicationStateInfo
-// when an account is missing or debit and credit are the same; IsDeletable/Delete work on a saved Tan (error 1201: not saved).
+// when an account is missing or debit and credit are the same; IsDeletable/Delete work on a saved Tan (error 1201: not saved);
+// Load fires BuchungLoad with the loaded booking.
 using System;
 using System.Data;
 using System.Linq;
@@ -17,7 +18,20 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
 
         public Buchung Buchung { get; private set; }
 
-        public void AddNew() => Buchung = new Buchung();
+        public void AddNew() { Buchung = new Buchung(); ReadUserFields(_man, Buchung, 0); }
+
+        /// <summary>The booking's user fields: the USER_ columns of its row (values of booking <paramref name="tan"/>, none for a new one).</summary>
+        private static void ReadUserFields(Mandant man, Buchung b, int tan)
+        {
+            using (var cmd = Command(man, "SELECT * FROM ELBELORBuchungserfassung WHERE Mandant = @m AND Tan = @t", new (string, object)[] { ("m", man.Id), ("t", tan) }))
+            using (var r = cmd.ExecuteReader())
+            {
+                var row = r.Read();
+                for (int i = 0; i < r.FieldCount; i++)
+                    if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                        b.UserProperties.Add(new UserDefinedField(r.GetName(i), r.GetName(i), 0, false, null, true, null) { Value = row && !r.IsDBNull(i) ? r.GetValue(i) : null });
+            }
+        }
 
         public enum BuchungsStatus : short
         {
@@ -28,7 +42,7 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         /// <summary>Reads the saved booking <paramref name="tan"/> with its cost bookings; false when there is none.</summary>
         public bool Load(int tan)
         {
-            using (var cmd = Command(_man, "SELECT SitzungsHandle, Journal, Periode, BelegDatum, BuchungsDatum, BelegNummer, BuchungsText, KontoSoll, KontoHaben, Betrag, BetragEW, Attribut FROM ELBELORBuchungsjournal WHERE Mandant = @m AND Tan = @t", new (string, object)[] { ("m", _man.Id), ("t", tan) }))
+            using (var cmd = Command(_man, "SELECT SitzungsHandle, Journal, Periode, BelegDatum, BuchungsDatum, BelegNummer, BuchungsText, KontoSoll, KontoHaben, Betrag, BetragEW, Attribut FROM ELBELORBuchungserfassung WHERE Mandant = @m AND Tan = @t", new (string, object)[] { ("m", _man.Id), ("t", tan) }))
             using (var r = cmd.ExecuteReader())
             {
                 if (!r.Read())
@@ -52,6 +66,9 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
                     Attribut = r.IsDBNull(11) ? 0 : Convert.ToInt32(r.GetValue(11))
                 };
             }
+            ReadUserFields(_man, Buchung, tan);
+            // the loaded booking is handed to the add-ons (BuchungLoad), as the booking automat does
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Fire(new GarritixContextBuchungTan(_man, Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId.BuchungLoad, Buchung, tan));
             using (var cmd = Command(_man, "SELECT Kostenstelle, Kostentraeger, Betrag, BetragEW FROM ELBELORKostenbuchungen WHERE Mandant = @m AND Tan = @t", new (string, object)[] { ("m", _man.Id), ("t", tan) }))
             using (var r = cmd.ExecuteReader())
                 while (r.Read())
@@ -99,9 +116,11 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         internal static int Write(Mandant man, Buchung b)
         {
             int tan = man.MainDevice.GetTan("Buchungsjournal", man.Id);
-            Exec(man, "INSERT INTO ELBELORBuchungsjournal (Mandant, Tan, SitzungsHandle, Journal, Periode, BelegDatum, BuchungsDatum, BelegNummer, BuchungsText, KontoSoll, KontoHaben, Betrag, BetragEW, Attribut) VALUES (@m, @t, @s, @j, @p, @bd, @d, @n, @x, @ks, @kh, @b, @bew, @a)",
+            Exec(man, "INSERT INTO ELBELORBuchungserfassung (Mandant, Tan, SitzungsHandle, Journal, Periode, BelegDatum, BuchungsDatum, BelegNummer, BuchungsText, KontoSoll, KontoHaben, Betrag, BetragEW, Attribut) VALUES (@m, @t, @s, @j, @p, @bd, @d, @n, @x, @ks, @kh, @b, @bew, @a)",
                 ("m", man.Id), ("t", tan), ("s", b.SitzungsHandle), ("j", b.Journal), ("p", b.Periode), ("bd", b.BelegDatum), ("d", b.BuchungsDatum), ("n", b.BelegNummer), ("x", b.BuchungsText),
                 ("ks", b.KontoSoll?.Kontonummer), ("kh", b.KontoHaben?.Kontonummer), ("b", b.BuchungsBetrag), ("bew", b.BuchungsBetragEW), ("a", b.Attribut));
+            foreach (var f in b.UserProperties.Where(f => f.Name.StartsWith("USER_", StringComparison.OrdinalIgnoreCase)))
+                Exec(man, "UPDATE ELBELORBuchungserfassung SET " + f.Name + " = @v WHERE Mandant = @m AND Tan = @t", ("v", f.Value ?? DBNull.Value), ("m", man.Id), ("t", tan));
             foreach (var k in b.KostenBuchungenSoll)
                 Exec(man, "INSERT INTO ELBELORKostenbuchungen (Mandant, Tan, Kostenstelle, Kostentraeger, Betrag, BetragEW) VALUES (@m, @t, @ks, @kt, @b, @bew)",
                     ("m", man.Id), ("t", tan), ("ks", k.KostenstellenNummer), ("kt", k.KostentraegerNummer), ("b", k.Betrag), ("bew", k.BetragEW));
@@ -113,7 +132,7 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
 
         public bool IsDeletable(int tan)
         {
-            if (Convert.ToInt32(Scalar(_man, "SELECT COUNT(*) FROM ELBELORBuchungsjournal WHERE Mandant = @m AND Tan = @t", ("m", _man.Id), ("t", tan))) > 0) return true;
+            if (Convert.ToInt32(Scalar(_man, "SELECT COUNT(*) FROM ELBELORBuchungserfassung WHERE Mandant = @m AND Tan = @t", ("m", _man.Id), ("t", tan))) > 0) return true;
             _man.ApplicationStateInfo.AppendError(1201, "Buchung " + tan + " nicht gespeichert.");
             return false;
         }
@@ -121,7 +140,7 @@ namespace Renlarex.OfficeLine.Pelriro.Buchungsautomat
         public bool Delete(int tan)
         {
             if (!IsDeletable(tan)) return false;
-            foreach (var t in new[] { "ELBELORKostenbuchungen", "ELBELOROffenePosten", "ELBELORBuchungsjournal" })
+            foreach (var t in new[] { "ELBELORKostenbuchungen", "ELBELOROffenePosten", "ELBELORBuchungserfassung" })
                 Exec(man: _man, sql: "DELETE FROM " + t + " WHERE Mandant = @m AND Tan = @t", args: new (string, object)[] { ("m", _man.Id), ("t", tan) });
             return true;
         }

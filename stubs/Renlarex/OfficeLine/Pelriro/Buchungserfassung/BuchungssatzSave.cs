@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host: saving a booking record (Renlarex.OfficeLine.Pelriro.Buchungserfassung.BuchungssatzSave):
-// SaveNew writes it as the booking automat does (ELBELORBuchungsjournal …) and sets its Tan; a missing account throws.
+// SaveNew writes it as the booking automat does (ELBELORBuchungserfassung …) and sets its Tan; a missing account throws.
 using System;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pelriro.Buchungsautomat;
