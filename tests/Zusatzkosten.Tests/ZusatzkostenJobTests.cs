@@ -327,6 +327,9 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(24m, Convert.ToDecimal(b.Buchungsbetrag));
                 Assert.True(Convert.ToInt32(b.FibuTan) > 0);
                 Assert.Equal(24m, c.QuerySingle<decimal>("SELECT SRueckstellungsbetrag FROM abaZusatzkostenRueckstellungen WHERE Kreditor = 'K200'"));
+                // the FiBu booking stands in the accruals' session, which 108 finds again for the next one of the day
+                var sitzung = c.QuerySingle<int>("SELECT SitzungsHandle FROM ELBELORBuchungserfassung WHERE Tan = @t", new { t = (int)b.FibuTan });
+                Assert.Equal(sitzung, belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.RueckstellHelperData.GetSitzungsHandle(man, 0, "Zusatzkostenmanager", 2026012, new DateTime(2026, 12, 15)));
             }
         }
 
