@@ -171,6 +171,7 @@ namespace Telrirel.Tests
             var db = TestHost.NewFile(Seed, "print-seed.sql", "dms-seed.sql");
             using (var man = TestHost.Open(db))
             {
+                GlobalDataConnectionProvider.Save(new DataConnection { Database = db });   // an earlier run's settings file may point elsewhere
                 ConnectionsManager.Instance.AttachGlobalConnection(new DataConnection { Database = db });
                 ConnectionsManager.Instance.AddConnection(new DataConnection { Database = db, ManId = 1, Name = man.ConnectionName(), DmsUser = "dmsuser", DmsPassword = "geheim" });
                 using (var dms = new DmsHelperTelrirelBeleg(man, 4711, Erfassungsart.Verkauf))
