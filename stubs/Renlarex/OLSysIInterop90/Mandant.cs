@@ -3,5 +3,7 @@ namespace OLSysIInterop90
 {
     public interface Mandant
     {
+        /// <summary>The company's user-defined fields of a class (a UserPropertyCollection).</summary>
+        object colUserProperties(string className);
     }
 }

@@ -7,5 +7,6 @@ namespace Renlarex.OfficeLine.Interop90
         private readonly Renlarex.OfficeLine.Engine.Mandant _man;
         public Mandant(Renlarex.OfficeLine.Engine.Mandant man) { _man = man; }
         public Renlarex.OfficeLine.Engine.Mandant GetRealObject() => _man;
+        public object colUserProperties(string className) => new UserPropertyCollection(_man.UserDefinedFieldManager.GetUserDefinedFields(className));
     }
 }

@@ -414,7 +414,7 @@ Public Class ChargenFunctions
         If verfallsdatum = #1/1/1900# Then verfallsdatum = Date.MinValue
         ' Wawi resolves through the enclosing belnetor.OfficeLine namespace to the same engine
         ' class the other methods call.
-        Return Wawi.RVB.Chargen.ChargenFunctions.ChargeCalcMHD(CType(man, Renlarex.OfficeLine.Interop90.Mandant).GetRealObject, artikel, produktionsdatum, verfallsdatum, faid, oError)
+        Return Wawi.RENROZO.Chargen.ChargenFunctions.ChargeCalcMHD(CType(man, Renlarex.OfficeLine.Interop90.Mandant).GetRealObject, artikel, produktionsdatum, verfallsdatum, faid, oError)
 
     End Function
 

@@ -181,7 +181,7 @@ Public Class abaAnalysenMerkmalKto
             ' The getter always returns a wrapper, even when the field is empty. Clients must
             ' check bHasValue, because the result is never Nothing. Both branches return the same
             ' object.
-            Dim result As New Wawi.RVB.Basic.Interop.abaNullableCur(_realObject.SollwertNum)
+            Dim result As New Wawi.RENROZO.Basic.Interop.abaNullableCur(_realObject.SollwertNum)
 
             If _realObject.SollwertNum.HasValue Then
                 Return result
@@ -196,14 +196,14 @@ Public Class abaAnalysenMerkmalKto
             ' block, from a wrong type or a Nothing argument, is swallowed. The field then keeps
             ' its previous value and the caller gets no error.
             Try
-                Dim val As Wawi.RVB.Basic.Interop.abaNullableCur = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur)
+                Dim val As Wawi.RENROZO.Basic.Interop.abaNullableCur = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur)
 
                 ' With a value, the number is unwrapped and stored. Without one, the empty inner
                 ' nullable is stored, which clears the field.
                 If val.bHasValue Then
-                    _realObject.SollwertNum = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur).GetRealObject().Value
+                    _realObject.SollwertNum = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur).GetRealObject().Value
                 Else
-                    _realObject.SollwertNum = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur).GetRealObject()
+                    _realObject.SollwertNum = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur).GetRealObject()
                 End If
 
             Catch exc As Exception
@@ -219,7 +219,7 @@ Public Class abaAnalysenMerkmalKto
     ''' </summary>
     Public Property oNcToleranzAbsolutMaxNum() As draroRel.abaNullableCur Implements obdeDor.abaAnalysenMerkmalKto.oNcToleranzAbsolutMaxNum
         Get
-            Dim result As New Wawi.RVB.Basic.Interop.abaNullableCur(_realObject.ToleranzAbsolutMaxNum)
+            Dim result As New Wawi.RENROZO.Basic.Interop.abaNullableCur(_realObject.ToleranzAbsolutMaxNum)
 
             If _realObject.ToleranzAbsolutMaxNum.HasValue Then
                 Return result
@@ -231,12 +231,12 @@ Public Class abaAnalysenMerkmalKto
         End Get
         Set(ByVal Value As draroRel.abaNullableCur)
             Try
-                Dim val As Wawi.RVB.Basic.Interop.abaNullableCur = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur)
+                Dim val As Wawi.RENROZO.Basic.Interop.abaNullableCur = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur)
 
                 If val.bHasValue Then
-                    _realObject.ToleranzAbsolutMaxNum = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur).GetRealObject().Value
+                    _realObject.ToleranzAbsolutMaxNum = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur).GetRealObject().Value
                 Else
-                    _realObject.ToleranzAbsolutMaxNum = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur).GetRealObject()
+                    _realObject.ToleranzAbsolutMaxNum = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur).GetRealObject()
                 End If
 
             Catch exc As Exception
@@ -251,7 +251,7 @@ Public Class abaAnalysenMerkmalKto
     ''' </summary>
     Public Property oNcToleranzAbsolutMinNum() As draroRel.abaNullableCur Implements obdeDor.abaAnalysenMerkmalKto.oNcToleranzAbsolutMinNum
         Get
-            Dim result As New Wawi.RVB.Basic.Interop.abaNullableCur(_realObject.ToleranzAbsolutMinNum)
+            Dim result As New Wawi.RENROZO.Basic.Interop.abaNullableCur(_realObject.ToleranzAbsolutMinNum)
 
             If _realObject.ToleranzAbsolutMinNum.HasValue Then
                 Return result
@@ -263,12 +263,12 @@ Public Class abaAnalysenMerkmalKto
         End Get
         Set(ByVal Value As draroRel.abaNullableCur)
             Try
-                Dim val As Wawi.RVB.Basic.Interop.abaNullableCur = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur)
+                Dim val As Wawi.RENROZO.Basic.Interop.abaNullableCur = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur)
 
                 If val.bHasValue Then
-                    _realObject.ToleranzAbsolutMinNum = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur).GetRealObject().Value
+                    _realObject.ToleranzAbsolutMinNum = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur).GetRealObject().Value
                 Else
-                    _realObject.ToleranzAbsolutMinNum = CType(Value, Wawi.RVB.Basic.Interop.abaNullableCur).GetRealObject()
+                    _realObject.ToleranzAbsolutMinNum = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur).GetRealObject()
                 End If
 
             Catch exc As Exception
@@ -284,7 +284,7 @@ Public Class abaAnalysenMerkmalKto
     ''' </summary>
     Public Property oNdtSollwertDate() As draroRel.abaNullableDate Implements obdeDor.abaAnalysenMerkmalKto.oNdtSollwertDate
         Get
-            Dim result As New Wawi.RVB.Basic.Interop.abaNullableDate(_realObject.SollwertDate)
+            Dim result As New Wawi.RENROZO.Basic.Interop.abaNullableDate(_realObject.SollwertDate)
 
             If _realObject.SollwertDate.HasValue Then
                 Return result
@@ -296,12 +296,12 @@ Public Class abaAnalysenMerkmalKto
         End Get
         Set(ByVal Value As draroRel.abaNullableDate)
             Try
-                Dim val As Wawi.RVB.Basic.Interop.abaNullableDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate)
+                Dim val As Wawi.RENROZO.Basic.Interop.abaNullableDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate)
 
                 If val.bHasValue Then
-                    _realObject.SollwertDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate).GetRealObject().Value
+                    _realObject.SollwertDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate).GetRealObject().Value
                 Else
-                    _realObject.SollwertDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate).GetRealObject()
+                    _realObject.SollwertDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate).GetRealObject()
                 End If
 
             Catch exc As Exception
@@ -315,7 +315,7 @@ Public Class abaAnalysenMerkmalKto
     ''' </summary>
     Public Property oNdtToleranzAbsolutMaxDate() As draroRel.abaNullableDate Implements obdeDor.abaAnalysenMerkmalKto.oNdtToleranzAbsolutMaxDate
         Get
-            Dim result As New Wawi.RVB.Basic.Interop.abaNullableDate(_realObject.ToleranzAbsolutMaxDate)
+            Dim result As New Wawi.RENROZO.Basic.Interop.abaNullableDate(_realObject.ToleranzAbsolutMaxDate)
 
             If _realObject.ToleranzAbsolutMaxDate.HasValue Then
                 Return result
@@ -327,12 +327,12 @@ Public Class abaAnalysenMerkmalKto
         End Get
         Set(ByVal Value As draroRel.abaNullableDate)
             Try
-                Dim val As Wawi.RVB.Basic.Interop.abaNullableDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate)
+                Dim val As Wawi.RENROZO.Basic.Interop.abaNullableDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate)
 
                 If val.bHasValue Then
-                    _realObject.ToleranzAbsolutMaxDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate).GetRealObject().Value
+                    _realObject.ToleranzAbsolutMaxDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate).GetRealObject().Value
                 Else
-                    _realObject.ToleranzAbsolutMaxDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate).GetRealObject()
+                    _realObject.ToleranzAbsolutMaxDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate).GetRealObject()
                 End If
 
             Catch exc As Exception
@@ -346,7 +346,7 @@ Public Class abaAnalysenMerkmalKto
     ''' </summary>
     Public Property oNdtToleranzAbsolutMinDate() As draroRel.abaNullableDate Implements obdeDor.abaAnalysenMerkmalKto.oNdtToleranzAbsolutMinDate
         Get
-            Dim result As New Wawi.RVB.Basic.Interop.abaNullableDate(_realObject.ToleranzAbsolutMinDate)
+            Dim result As New Wawi.RENROZO.Basic.Interop.abaNullableDate(_realObject.ToleranzAbsolutMinDate)
 
             If _realObject.ToleranzAbsolutMinDate.HasValue Then
                 Return result
@@ -358,12 +358,12 @@ Public Class abaAnalysenMerkmalKto
         End Get
         Set(ByVal Value As draroRel.abaNullableDate)
             Try
-                Dim val As Wawi.RVB.Basic.Interop.abaNullableDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate)
+                Dim val As Wawi.RENROZO.Basic.Interop.abaNullableDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate)
 
                 If val.bHasValue Then
-                    _realObject.ToleranzAbsolutMinDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate).GetRealObject().Value
+                    _realObject.ToleranzAbsolutMinDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate).GetRealObject().Value
                 Else
-                    _realObject.ToleranzAbsolutMinDate = CType(Value, Wawi.RVB.Basic.Interop.abaNullableDate).GetRealObject()
+                    _realObject.ToleranzAbsolutMinDate = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableDate).GetRealObject()
                 End If
 
             Catch exc As Exception
@@ -505,11 +505,11 @@ Public Class abaAnalysenMerkmalKto
             ' Maps the mode to fixed text. Any mode outside the three handled values makes reading
             ' this property throw ArgumentOutOfRangeException, even though lAnalyseIntervallModus
             ' would still return it.
-            If _realObject.AnalyseIntervallModus = abaEnum.AnalyseIntervallModus.modusAnzahl Then
+            If _realObject.AnalyseIntervallModus = Chargen.abaEnum.AnalyseIntervallModus.modusAnzahl Then
                 Return "Anzahl"
-            ElseIf _realObject.AnalyseIntervallModus = abaEnum.AnalyseIntervallModus.modusTage Then
+            ElseIf _realObject.AnalyseIntervallModus = Chargen.abaEnum.AnalyseIntervallModus.modusTage Then
                 Return "Tage"
-            ElseIf _realObject.AnalyseIntervallModus = abaEnum.AnalyseIntervallModus.modusStunden Then
+            ElseIf _realObject.AnalyseIntervallModus = Chargen.abaEnum.AnalyseIntervallModus.modusStunden Then
                 Return "Stunden"
             Else
                 Throw New ArgumentOutOfRangeException(String.Format("AnalyseIntervallModus '{0}' nicht unterstützt", _realObject.AnalyseIntervallModus))
@@ -520,11 +520,11 @@ Public Class abaAnalysenMerkmalKto
             ' the getter always returns the canonical spelling. Nothing or any other text throws,
             ' and the mode stays unchanged.
             If String.Equals(value, "Anzahl", StringComparison.InvariantCultureIgnoreCase) Then
-                _realObject.AnalyseIntervallModus = abaEnum.AnalyseIntervallModus.modusAnzahl
+                _realObject.AnalyseIntervallModus = Chargen.abaEnum.AnalyseIntervallModus.modusAnzahl
             ElseIf String.Equals(value, "Tage", StringComparison.InvariantCultureIgnoreCase) Then
-                _realObject.AnalyseIntervallModus = abaEnum.AnalyseIntervallModus.modusTage
+                _realObject.AnalyseIntervallModus = Chargen.abaEnum.AnalyseIntervallModus.modusTage
             ElseIf String.Equals(value, "Stunden", StringComparison.InvariantCultureIgnoreCase) Then
-                _realObject.AnalyseIntervallModus = abaEnum.AnalyseIntervallModus.modusStunden
+                _realObject.AnalyseIntervallModus = Chargen.abaEnum.AnalyseIntervallModus.modusStunden
             Else
                 Throw New ArgumentOutOfRangeException(String.Format("AnalyseIntervallModus '{0}' nicht unterstützt", value))
             End If
@@ -546,11 +546,11 @@ Public Class abaAnalysenMerkmalKto
         Get
             ' Reading throws ArgumentOutOfRangeException for any PflichtwertModus other than these
             ' three, so a value set through lPflichtwertModus may be unreadable here.
-            If _realObject.PflichtwertModus = abaEnum.PflichtwertModus.modusKeinPflichtwert Then
+            If _realObject.PflichtwertModus = Chargen.abaEnum.PflichtwertModus.modusKeinPflichtwert Then
                 Return "Kein Pflichtwert"
-            ElseIf _realObject.PflichtwertModus = abaEnum.PflichtwertModus.modusPflichtwert Then
+            ElseIf _realObject.PflichtwertModus = Chargen.abaEnum.PflichtwertModus.modusPflichtwert Then
                 Return "Pflichtwert"
-            ElseIf _realObject.PflichtwertModus = abaEnum.PflichtwertModus.modusInToleranz Then
+            ElseIf _realObject.PflichtwertModus = Chargen.abaEnum.PflichtwertModus.modusInToleranz Then
                 Return "In Toleranz"
             Else
                 Throw New ArgumentOutOfRangeException(String.Format("PflichtwertModus '{0}' nicht unterstützt", _realObject.PflichtwertModus))
@@ -561,11 +561,11 @@ Public Class abaAnalysenMerkmalKto
             ' other and the order of the tests does not matter. Case is ignored. Nothing or
             ' unknown text throws and leaves the mode unchanged.
             If String.Equals(value, "Kein Pflichtwert", StringComparison.InvariantCultureIgnoreCase) Then
-                _realObject.PflichtwertModus = abaEnum.PflichtwertModus.modusKeinPflichtwert
+                _realObject.PflichtwertModus = Chargen.abaEnum.PflichtwertModus.modusKeinPflichtwert
             ElseIf String.Equals(value, "Pflichtwert", StringComparison.InvariantCultureIgnoreCase) Then
-                _realObject.PflichtwertModus = abaEnum.PflichtwertModus.modusPflichtwert
+                _realObject.PflichtwertModus = Chargen.abaEnum.PflichtwertModus.modusPflichtwert
             ElseIf String.Equals(value, "In Toleranz", StringComparison.InvariantCultureIgnoreCase) Then
-                _realObject.PflichtwertModus = abaEnum.PflichtwertModus.modusInToleranz
+                _realObject.PflichtwertModus = Chargen.abaEnum.PflichtwertModus.modusInToleranz
             Else
                 Throw New ArgumentOutOfRangeException(String.Format("PflichtwertModus '{0}' nicht unterstützt", value))
             End If
