@@ -211,6 +211,14 @@ namespace RenlarexHost
                     var ursprung = new Beleg(man, beleg.Erfassungsart);
                     var qb = args.TryGetValue("QuellBelID", out var q5) ? int.Parse(q5, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg;
                     return new GarritixContextBelegProxyAfterTransform(id, beleg, qb, ursprung.Load(qb) ? ursprung : null);
+                // the batch handlers (018): a position saved; the document after its hand-over to accounting
+                case L.PositionSaveAfter:
+                    return new GarritixContextBelegPosition(man, id, pos);
+                case L.AfterFibuUebergabe:
+                    // the engine's positions know the batch obligation of their article
+                    foreach (var bp in beleg.Positionen)
+                        bp.ChargenPflicht = (short)man.MainDevice.Lookup.GetInt32("Chargenpflicht", "ELBELORArtikel", "Mandant = " + man.Id + " AND Artikelnummer = " + Renlarex.Core.Tools.SqlStrings.ToSqlString(bp.Artikelnummer), 0);
+                    return new GarritixContextPelriroUebergabe(man, id, beleg);
                 case L.PelriroUebergabeVk:
                 case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period

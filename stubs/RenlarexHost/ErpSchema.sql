@@ -3355,3 +3355,20 @@ CREATE TABLE ELBELORBuchungserfassungSitzungen (
     Mandant smallint NOT NULL, Sitzung int NOT NULL, Typ smallint NULL, Periode int NULL, Benutzer varchar(50) NULL,
     Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, PRIMARY KEY (Mandant, Sitzung))
 GO
+-- 173/018 (RENROZO batches in VB): open items of financial accounting flagged for clarification by the release state of
+-- the delivered batches (BasicFunctions.SetStatusOffenerPosten/Reverse), the documents' accounting transaction and the
+-- purchase document types that require proof of origin
+CREATE TABLE ELBELOROpHauptsatz (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Kto varchar(255) NULL,
+    Klaerung smallint NULL,
+    IstAusgebucht smallint NULL,
+    Memo varchar(max) NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+ALTER TABLE ELBELOREKBelege ADD FibuTAN int NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD MitNachweisPflicht smallint NULL
+GO

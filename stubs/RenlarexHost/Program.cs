@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host program: a console that does the host's part for the plug-ins.
-//   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\Key=Value]...
+//   RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--handler Type]... [--config Section\Key=Value]...
 //                list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]...
 //                | invoke <Namespace.Type.Method> [.Property=value]... [arg]... [--then …] | sql <statement>
 using System;
@@ -30,6 +30,7 @@ namespace RenlarexHost
             short mandant = 1;
             var seeds = new List<string>();
             var plugins = new List<string>();
+            var handlers = new List<string>();
             var rest = new List<string>();
             for (int i = 0; i < args.Length; i++)
             {
@@ -40,6 +41,7 @@ namespace RenlarexHost
                     case "--user": user = args[++i]; break;
                     case "--seed": seeds.Add(args[++i]); break;
                     case "--plugin": plugins.Add(args[++i]); break;
+                    case "--handler": handlers.Add(args[++i]); break;
                     case "--config":
                         var kv = args[++i];
                         int eq = kv.IndexOf('='), bs = kv.LastIndexOf('\\', eq < 0 ? kv.Length - 1 : eq);
@@ -50,7 +52,7 @@ namespace RenlarexHost
             }
             if (rest.Count == 0)
             {
-                Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--config Section\\Key=Value]...");
+                Console.Error.WriteLine("usage: RenlarexHost [--db file] [--mandant n] [--user name] [--seed file.sql]... [--plugin file.dll]... [--handler Type]... [--config Section\\Key=Value]...");
                 Console.Error.WriteLine("       list | open | garritix <ListId>[+<ListId>...] [name=value]... | macro <Name> [name=value]... | call <Class> <Function> [name=value]... | process <Class> [name=value]... | invoke <Namespace.Type.Method> [arg]... | invoke <Namespace.Type(arg,...)> .Method [arg]... | sql <statement>");
                 return 2;
             }
@@ -58,6 +60,14 @@ namespace RenlarexHost
             try
             {
                 var assemblies = HostSession.LoadPlugins(plugins);
+                // --handler <Type>: only the handlers named are customized for the lists fired (the host assigns a handler to
+                // its list definitions; 018's GARRITIXSonder takes only its batch lists)
+                if (handlers.Count > 0)
+                {
+                    var keep = GarritixDefinitionManager.RegisteredHandlers.Where(h => handlers.Contains(h.GetType().Name) || handlers.Contains(h.GetType().FullName)).ToList();
+                    GarritixDefinitionManager.Clear();
+                    foreach (var h in keep) GarritixDefinitionManager.Register(h);
+                }
                 if (rest[0] == "list")
                 {
                     List(assemblies);

@@ -1,0 +1,80 @@
+Imports belnetor.OfficeLine.Wawi.RENROZO.Chargen
+Imports Renlarex.OfficeLine.Shared
+Imports Xunit
+
+''' <summary>The jobs of the VB batch engine (173) and its GARRITIX handlers (018), on the company of data\vrnzc-seed.sql:
+''' purchase invoice 501 (accounting transaction 900, supplier L70000) with batch B1 of CH-ART, B1 released, B2 locked.</summary>
+Public Class ChargenJobTests
+
+    ' VRNZ-02: after the hand-over to accounting the open item of the invoice is flagged for clarification, because its
+    ' batch B1 is released and the setting flags released batches (option 1); the memo text is appended.
+    <Fact>
+    Public Sub FibuUebergabeFlagsOpenItemByBatchState()
+        Dim file = NewFile()
+        Assert.Equal(0, RunHost(file, "garritix", "AfterFibuUebergabe", "BelID=501", "Erfassungsart=EK"))
+        Using man = Open(file)
+            Assert.Equal(-1L, Scalar(man, "SELECT Klaerung FROM ELBELOROpHauptsatz WHERE Tan = 900"))
+            Assert.Equal("Rechnung 1 QS-Klaerung", Scalar(man, "SELECT Memo FROM ELBELOROpHauptsatz WHERE Tan = 900"))
+        End Using
+    End Sub
+
+    ' VRNZ-02 rules: the options of setting 250203896 by their numbers: a locked batch is not flagged under option 1 but
+    ' under option 2 (Gesperrt); option 0 is off; an account without the user field set is never flagged.
+    <Theory>
+    <InlineData("1", "B2", -1S, 0L)>
+    <InlineData("2", "B2", -1S, -1L)>
+    <InlineData("3", "B2", -1S, -1L)>
+    <InlineData("0", "B1", -1S, 0L)>
+    <InlineData("1", "B1", 0S, 0L)>
+    Public Sub FlagFollowsOptionAndAccount(optionValue As String, charge As String, kontoCheck As Short, expected As Long)
+        Using man = Open()
+            Execute(man, "UPDATE ELBELORMandanten SET Wert = '" & optionValue & "' WHERE Eigenschaft = 250203896")
+            Execute(man, "UPDATE ELBELORKontokorrent SET USER_CheckFreigabeStatusChFuerStatusOP = " & kontoCheck & " WHERE Kto = 'L70000'")
+            BasicFunctions.SetStatusOffenerPosten(man, New List(Of String) From {"CH-ART::0::" & charge}, 900, "L70000")
+            Assert.Equal(expected, Scalar(man, "SELECT Klaerung FROM ELBELOROpHauptsatz WHERE Tan = 900"))
+        End Using
+    End Sub
+
+    ' VRNZ-02 reverse (setting 250203897, option 1): the flag is cleared and the memo text removed only when every batch of
+    ' the invoices that trace back to the batch is in Automatik (no release decision yet).
+    <Fact>
+    Public Sub ReverseClearsFlagOnlyWhenAllBatchesAutomatik()
+        Using man = Open()
+            Execute(man, "UPDATE ELBELOROpHauptsatz SET Klaerung = -1, Memo = 'Rechnung 1 QS-Klaerung' WHERE Tan = 900")
+            BasicFunctions.SetStatusOffenerPostenReverse(man, "CH-ART", 0, "B1")
+            Assert.Equal(-1L, Scalar(man, "SELECT Klaerung FROM ELBELOROpHauptsatz WHERE Tan = 900"))
+            Execute(man, "UPDATE ELBELORChargen SET abaFreigabeStatus = 0 WHERE Charge = 'B1'")
+            BasicFunctions.SetStatusOffenerPostenReverse(man, "CH-ART", 0, "B1")
+            Assert.Equal(0L, Scalar(man, "SELECT Klaerung FROM ELBELOROpHauptsatz WHERE Tan = 900"))
+            Assert.Equal("Rechnung 1", Scalar(man, "SELECT Memo FROM ELBELOROpHauptsatz WHERE Tan = 900"))
+        End Using
+    End Sub
+
+    ' VRNZ-22: the release functions of the old interface stop at their own check and name the new methods.
+    <Fact>
+    Public Sub OldReleaseInterfaceRefuses()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Dim ex = Assert.Throws(Of OfficeLineException)(Sub() ChargenFunctions.ChargeFreigeben(man, "CH-ART", 0, "B2", False, False, False, False, 0, errors))
+            Assert.Contains("USE RVB.New Methods", ex.Message)
+        End Using
+    End Sub
+
+    ' VRNZ-25: where batch B1 went: a manual usage of B1 for B9 is found by 025's procedure into the work table of the
+    ' connection and job, B1 in the WE columns and B9 as the receiver.
+    <Fact>
+    Public Sub WareneinsatzOutFindsReceiver()
+        Using man = Open()
+            ChargenWareneinsatzDataProvider.InsertChargenWareneinsatz(man, "CH-ART", 0, "B9", "CH-ART", 0, "B1", "AP1", New DateTime(2026, 12, 18), "", "M1", 1)
+            Dim jobId As Integer = 0
+            Assert.True(ChargenWareneinsatzDataProvider.FillTableWareneinsatzOutNew2(man, "CH-ART", 0, "B1", False, False, 0, False, jobId, False, False, "B1", 0, 0, 0, False))
+            Assert.True(jobId > 0)
+            Assert.Equal("B9", Scalar(man, "SELECT Charge FROM tAbaWareneinsatz WHERE JobID = " & jobId & " AND WECharge = 'B1'"))
+            Using r = ChargenWareneinsatzDataProvider.ChargenWareneinsatzResultReader(man, jobId, belnetor.OfficeLine.Wawi.RENROZO.Basic.abaEnumChargen.WareneinsatzModes.ModeWEArtikel)
+                Assert.True(r.Read())
+                Assert.Equal("B1", r.GetString("WECharge"))
+            End Using
+        End Using
+    End Sub
+
+End Class

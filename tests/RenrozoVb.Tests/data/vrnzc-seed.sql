@@ -1,0 +1,53 @@
+-- Company data for the VB batch engine (173) and its GARRITIX handlers (018), VRNZ-01 ... 05 and 21 ... 25.
+-- Batch-managed article CH-ART (bin 1 holds 40), supplier L70000 whose open items are flagged by the batch release state.
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Matchcode, Basismengeneinheit, Lagerfuehrung, Chargenpflicht, Aktiv) VALUES (1, 'CH-ART', 'Hackfleisch', 'HACK', 'kg', -1, 1, -1)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 1, 1, 'CH-ART', 0, 'B1', 40)
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_CheckFreigabeStatusChFuerStatusOP smallint NULL
+GO
+INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Aktiv, USER_CheckFreigabeStatusChFuerStatusOP) VALUES ('L70000', 'L', 1, 'SCHLACHTHOF', -1, -1)
+GO
+-- batches: B1 released (3), B2 locked (1)
+INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum, abaFreigabeStatus) VALUES (1, 'CH-ART', 0, 'B1', '2027-01-31', 3)
+GO
+INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum, abaFreigabeStatus) VALUES (1, 'CH-ART', 0, 'B2', '2027-02-28', 1)
+GO
+-- purchase invoice 501 (accounting transaction 900) with one position of batch B1; its open item
+INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, MitNachweisPflicht) VALUES ('ERE', 'Rechnung', -1)
+GO
+INSERT INTO ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, A0Empfaenger, FibuHandle, FibuTAN) VALUES (1, 501, 'ERE', 1, '2026-12-18', 2026, 'L70000', 900, 900)
+GO
+INSERT INTO ELBELOREKBelegePositionen (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis) VALUES (1, 501, 5011, '1', 1, 'CH-ART', 0, 'Hackfleisch', 'kg', 10, 10)
+GO
+INSERT INTO KHKEKBelegePositionenChargen (Mandant, BelPosID, BelPosStID, Charge, Menge) VALUES (1, 5011, 0, 'B1', 10)
+GO
+INSERT INTO ELBELOROpHauptsatz (Mandant, Tan, Kto, Klaerung, IstAusgebucht, Memo) VALUES (1, 900, 'L70000', 0, 0, 'Rechnung 1')
+GO
+-- settings: flag the open item when a batch is released (option 1), clear it when all batches are Automatik (option 1); memo
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250203896, 0, 1, '1', '*')
+GO
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250203897, 0, 1, '1', '*')
+GO
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250203898, 0, 1, 'QS-Klaerung', '*')
+GO
+-- VRNZ-01: the purchase invoice type keeps analysis characteristics; CH-ART is QS-checked (batches get block reason 5 on
+-- receipt); the position's origin goes to its batch (user field Herkunft of class Charge)
+ALTER TABLE ELBELOREKBelegarten ADD USER_MitChargenAnalysenKto smallint NULL
+GO
+UPDATE ELBELOREKBelegarten SET USER_MitChargenAnalysenKto = -1 WHERE Kennzeichen = 'ERE'
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MitQSPruefung smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_QSPruefungSperrgrund varchar(255) NULL
+GO
+UPDATE ELBELORArtikel SET USER_MitQSPruefung = -1, USER_QSPruefungSperrgrund = '5' WHERE Artikelnummer = 'CH-ART'
+GO
+ALTER TABLE ELBELORChargen ADD USER_Herkunft varchar(255) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_Herkunft', 10, 'Herkunft', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD USER_Herkunft varchar(255) NULL
+GO
+UPDATE ELBELOREKBelegePositionen SET USER_Herkunft = 'DE' WHERE BelPosID = 5011
+GO
