@@ -78,3 +78,47 @@ Public Class ChargenJobTests
     End Sub
 
 End Class
+
+Public Class ChargenHandlerTests
+
+    ' VRNZ-01: saving a purchase position writes its user fields to the batch (Herkunft of position 1 to B1); the QS check
+    ' that follows (CH-ART is QS-checked with block reason 5) calls the old interface's ChargeSperrgrundAendern, which
+    ' stops at its own check and names the new methods; the error goes to the document's error list as well.
+    <Fact>
+    Public Sub PositionSaveWritesUserFieldsThenStopsAtOldQsInterface()
+        Using man = Open()
+            Dim beleg As New Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf)
+            Assert.True(beleg.Load(501))
+            Dim pos = beleg.Positionen(0)
+            pos.UserProperties.Clear()
+            pos.UserProperties.Add(New Renlarex.OfficeLine.Engine.UserDefinedField("USER_Herkunft", "Herkunft", 255, False, Renlarex.OfficeLine.Engine.UserDefinedFieldType.StringValue, True, Nothing) With {.Value = "DE"})
+            Dim id = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId.PositionSaveAfter
+            Dim ex = Assert.Throws(Of OfficeLineException)(Function() New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXHandler().Entry(New Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegPosition(man, id, pos)))
+            Assert.Contains("USE RVB.New Methods", ex.Message)
+            Assert.Equal("DE", Scalar(man, "SELECT USER_Herkunft FROM ELBELORChargen WHERE Charge = 'B1'"))
+            Assert.Null(Scalar(man, "SELECT USER_Herkunft FROM ELBELORChargen WHERE Charge = 'B2'"))
+        End Using
+    End Sub
+
+    ' VRNZ-04: saving the production order stores the target batches of its material positions (abaPpsFaBelegePositionenChargen);
+    ' each save rewrites the set of the position (the set's keys come from its first batch).
+    <Fact>
+    Public Sub FertigungsauftragSaveStoresTargetBatches()
+        Using man = Open()
+            Dim fa As New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man)
+            Assert.True(fa.Load(601))
+            Dim pos = fa.Positionen(0)
+            Dim soll = ChargenDataProvider.GetSollChargen(man, pos)
+            Dim charge As New abaSollCharge(man, pos) With {.Charge = "B1", .Menge = 5D}
+            soll.Add(charge)
+            Dim id = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId.FertigungsauftragSaveBefore
+            Assert.True(New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXHandler().Entry(New Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)))
+            Assert.Equal(5D, Convert.ToDecimal(Scalar(man, "SELECT Menge FROM abaPpsFaBelegePositionenChargen WHERE BelID = 601 AND BelPosID = 6011 AND Charge = 'B1'")))
+            soll.Remove(charge)
+            soll.Add(New abaSollCharge(man, pos) With {.Charge = "B2", .Menge = 3D})
+            Assert.True(New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXHandler().Entry(New Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)))
+            Assert.Equal("B2", Scalar(man, "SELECT group_concat(Charge) FROM abaPpsFaBelegePositionenChargen WHERE BelID = 601"))
+        End Using
+    End Sub
+
+End Class

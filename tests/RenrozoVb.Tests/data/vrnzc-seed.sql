@@ -51,3 +51,8 @@ ALTER TABLE ELBELOREKBelegePositionen ADD USER_Herkunft varchar(255) NULL
 GO
 UPDATE ELBELOREKBelegePositionen SET USER_Herkunft = 'DE' WHERE BelPosID = 5011
 GO
+-- VRNZ-04: production order 601 with material position 6011 (CH-ART)
+INSERT INTO ELBELORPpsFaBelege (Mandant, BelID) VALUES (1, 601)
+GO
+INSERT INTO ELBELORPpsFaBelegePositionen (Mandant, BelID, BelPosID, Position, RessourceTyp, RessourceNummer, Menge) VALUES (1, 601, 6011, 1, 'MA', 'CH-ART', 5)
+GO
