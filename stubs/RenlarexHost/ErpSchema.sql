@@ -3372,3 +3372,6 @@ ALTER TABLE ELBELOREKBelege ADD FibuTAN int NULL
 GO
 ALTER TABLE ELBELOREKBelegarten ADD MitNachweisPflicht smallint NULL
 GO
+-- 018 (batch expiry from the material withdrawals) reads the batches under the ERP's view name
+CREATE VIEW KHKChargen AS SELECT * FROM ELBELORChargen
+GO

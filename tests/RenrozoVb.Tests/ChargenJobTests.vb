@@ -122,3 +122,33 @@ Public Class ChargenHandlerTests
     End Sub
 
 End Class
+
+Public Class RueckmeldungHandlerTests
+
+    ' VRNZ-03: a completion (type 6) saved for FA 601 gives its finished batch F1, which has no expiry yet, the oldest
+    ' expiry of the material batches withdrawn for the order (B1: 31.01.2027); a batch that has one keeps it.
+    <Fact>
+    Public Sub FertigmeldungTakesOldestMhdOfWithdrawals()
+        Using man = Open()
+            Execute(man, "INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum) VALUES (1, 'FW-ART', 0, 'F2', '2027-05-01')")
+            Dim lager As New Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition
+            lager.ChargenCollection.Add(New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag With {.Charge = "F1", .Menge = 5D})
+            lager.ChargenCollection.Add(New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag With {.Charge = "F2", .Menge = 1D})
+            Dim rm As New Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung With {.RueckmeldungTyp = 6S, .Artikelnummer = "FW-ART", .AuspraegungsHandle = 0, .BelegHandle = 601,
+                                                                                       .Lagerplaetze = New Renlarex.OfficeLine.Wawi.LagerEngine.LagerPositionCollection From {lager}}
+            Dim bag As New ParameterBag
+            bag.ObjectValues("Rueckmeldung") = rm
+            Dim gx = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId.RueckmeldungSaveBefore
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Register(New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXHandler())
+            Try
+                Assert.True(man.ExecuteGARRITIX(gx, New Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag(bag)))
+            Finally
+                Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+            End Try
+            Assert.Equal(New DateTime(2027, 1, 31), Convert.ToDateTime(Scalar(man, "SELECT Verfallsdatum FROM ELBELORChargen WHERE Charge = 'F1'")))
+            Assert.Equal(New DateTime(2027, 5, 1), Convert.ToDateTime(Scalar(man, "SELECT Verfallsdatum FROM ELBELORChargen WHERE Charge = 'F2'")))
+        End Using
+    End Sub
+
+End Class

@@ -56,3 +56,19 @@ INSERT INTO ELBELORPpsFaBelege (Mandant, BelID) VALUES (1, 601)
 GO
 INSERT INTO ELBELORPpsFaBelegePositionen (Mandant, BelID, BelPosID, Position, RessourceTyp, RessourceNummer, Menge) VALUES (1, 601, 6011, 1, 'MA', 'CH-ART', 5)
 GO
+-- VRNZ-03: FA 601 makes FW-ART, whose expiry is the oldest of the material batches withdrawn for the order (B1 31.01.2027,
+-- B2 28.02.2027); its finished batch F1 has none yet
+ALTER TABLE ELBELORArtikel ADD USER_MHDSonderregel varchar(255) NULL
+GO
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Matchcode, Basismengeneinheit, Lagerfuehrung, Chargenpflicht, Aktiv, USER_MHDSonderregel) VALUES (1, 'FW-ART', 'Bratwurst', 'WURST', 'kg', -1, 1, -1, 'Verfallsdatum (ältestes MHD aus Materialentnahmen)')
+GO
+INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, abaFreigabeStatus) VALUES (1, 'FW-ART', 0, 'F1', 0)
+GO
+INSERT INTO ELBELORPpsRueckmeldungen (RueckmeldungID, Mandant, Artikelnummer, AuspraegungID, BelID, BelPosID, Typ, Menge) VALUES (71, 1, 'CH-ART', 0, 601, 6011, 2, 3)
+GO
+INSERT INTO ELBELORPpsRueckmeldungen (RueckmeldungID, Mandant, Artikelnummer, AuspraegungID, BelID, BelPosID, Typ, Menge) VALUES (72, 1, 'CH-ART', 0, 601, 6011, 2, 2)
+GO
+INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Menge) VALUES (1, 71, 'B2', 3)
+GO
+INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Menge) VALUES (1, 72, 'B1', 2)
+GO
