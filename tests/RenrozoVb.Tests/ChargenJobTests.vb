@@ -152,3 +152,55 @@ Public Class RueckmeldungHandlerTests
     End Sub
 
 End Class
+
+Public Class ChargenEngineTests
+
+    ' VRNZ-21: the expiry of a batch of CH-ART made on 18.12.2026 is 10 days later (USER_MHD 10, unit d); the list
+    ' RVB_ChargenMHDErmittlung runs on the way and leaves it.
+    <Fact>
+    Public Sub ChargeCalcMhdAddsArticleDuration()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Assert.Equal(New DateTime(2026, 12, 28), ChargenFunctions.ChargeCalcMHD(man, "CH-ART", New DateTime(2026, 12, 18, 9, 30, 0), Nothing, 0, errors))
+            Assert.Equal(0, errors.Count)
+        End Using
+    End Sub
+
+    ' VRNZ-21: creating a batch first asks the licence library for the batch application, which refuses; no batch is made.
+    <Fact>
+    Public Sub CreateChargeStopsAtLicence()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Dim item As New ChargenItem(man, "CH-ART", 0, "B7")
+            Assert.Null(ChargenFunctions.CreateCharge(man, item, "", False, Nothing, errors))
+            Assert.True(errors.Count > 0)
+            Assert.Equal(0L, Scalar(man, "SELECT COUNT(*) FROM ELBELORChargen WHERE Charge = 'B7'"))
+        End Using
+    End Sub
+
+    ' VRNZ-05: the batch-number list of the traceability (fired by name) with the method "Chargennummer (MHD)" makes the
+    ' batch number the computed expiry; the expiry rule list "ältestes MHD aus Materialentnahmen" takes the oldest
+    ' expiry of the order's withdrawals (FW-ART on FA 601: B1, 31.01.2027).
+    <Fact>
+    Public Sub SonderListsNumberBatchByMhdAndTakeOldestWithdrawal()
+        Using man = Open()
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Register(New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXSonder())
+            Try
+                Dim ctx As New GarritixContextChargen(New ChargenItem(man, "CH-ART", 0, "")) With {.Method = "Chargennummer (MHD)"}
+                ctx.ChargenItem.ErstelltDatum = New DateTime(2026, 12, 18)
+                Assert.True(man.ExecuteGARRITIX(belnetor.OfficeLine.Wawi.RENROZO.Basic.RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(belnetor.OfficeLine.Integration.abaEnum.abaGarritixListId.garritixRueckverfolgbarkeitChargenpositionSaveBefore), ctx))
+                Assert.Equal("28.12.2026", ctx.ChargenItem.Charge)
+                Assert.Equal(New DateTime(2026, 12, 28), ctx.ChargenItem.Verfallsdatum)
+
+                Dim wurst As New GarritixContextChargen(New ChargenItem(man, "FW-ART", 0, "F1"))
+                wurst.ChargenItem.FaBelID = 601
+                Assert.True(man.ExecuteGARRITIX(belnetor.OfficeLine.Wawi.RENROZO.Basic.RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(belnetor.OfficeLine.Integration.abaEnum.abaGarritixListId.garritixRueckverfolgbarkeitAnalyseWareneingangsmenge), wurst))
+                Assert.Equal(New DateTime(2027, 1, 31), wurst.ChargenItem.Verfallsdatum)
+            Finally
+                Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+            End Try
+        End Using
+    End Sub
+
+End Class

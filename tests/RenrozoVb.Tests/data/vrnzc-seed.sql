@@ -72,3 +72,27 @@ INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Me
 GO
 INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Menge) VALUES (1, 72, 'B1', 2)
 GO
+-- VRNZ-21/05: the expiry rule of CH-ART: 10 days from production
+ALTER TABLE ELBELORArtikel ADD USER_MHD int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDMax int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDME varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDManuelleEingabe smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_FAChargeOhneMHDWechsel smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDaufTagImMonat smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDaufWochentag smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDVorlage datetime NULL
+GO
+UPDATE ELBELORArtikel SET USER_MHD = 10, USER_MHDME = 'd' WHERE Artikelnummer = 'CH-ART'
+GO
+-- the batch's production order (user field FaBelID of class Charge)
+ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0)
+GO
