@@ -204,3 +204,23 @@ Public Class ChargenEngineTests
     End Sub
 
 End Class
+
+Public Class PalettenFreigabeTests
+
+    ' VRNZ-22: the pallets of a batch, all or those of one release state, by the positions that carry the batch.
+    <Fact>
+    Public Sub PalletsOfBatchByReleaseState()
+        Using man = Open()
+            Assert.Equal(2, ChargenFreigabeDataProvider.ChargeCountPaletten(man, "CH-ART", 0, "B1"))
+            Assert.Equal(1, ChargenFreigabeDataProvider.ChargeCountPaletten(man, "CH-ART", 0, "B1", belnetor.OfficeLine.Integration.abaEnum.abaFREIGABE_STATUS.GESPERRT))
+            Dim keys As New List(Of Long)
+            Using r = ChargenFreigabeDataProvider.ChargeGetPalettenReader(man, "CH-ART", 0, "B1")
+                While r.Read()
+                    keys.Add(Convert.ToInt64(r.GetValue("Versandeinheit")))
+                End While
+            End Using
+            Assert.Equal({5001L, 5002L}, keys.OrderBy(Function(k) k).ToArray())
+        End Using
+    End Sub
+
+End Class

@@ -96,3 +96,22 @@ ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0)
 GO
+-- VRNZ-22: pallets 5001 (released, 3) and 5002 (locked, 1) hold batch B1 of CH-ART; pallet 5003 holds B2
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, FreigabeStatus) VALUES (1, 5001, 2026, 3)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, FreigabeStatus) VALUES (1, 5002, 2026, 1)
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, FreigabeStatus) VALUES (1, 5003, 2026, 3)
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge) VALUES (1, 5001, 2026, 1, 'CH-ART', 0, 10)
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge) VALUES (1, 5002, 2026, 1, 'CH-ART', 0, 10)
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge) VALUES (1, 5003, 2026, 1, 'CH-ART', 0, 10)
+GO
+INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Charge, Menge) VALUES (1, 5001, 2026, 1, 'B1', 10)
+GO
+INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Charge, Menge) VALUES (1, 5002, 2026, 1, 'B1', 10)
+GO
+INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Charge, Menge) VALUES (1, 5003, 2026, 1, 'B2', 10)
+GO
