@@ -224,3 +224,21 @@ Public Class PalettenFreigabeTests
     End Sub
 
 End Class
+
+Public Class ProbenEtikettTests
+
+    ' VRNZ-23: a sample label of batch B1 enters the label print queue (abaDruckChargenSerienNr) with printer, report and
+    ' count, and the job id comes back on the result.
+    <Fact>
+    Public Sub SampleLabelEntersPrintQueue()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Dim druck = ChargenFunctions.ProbenEtikett(man, "CH-ART", 0, "B1", "PRN1", "Probenetikett", 2S, False, True, errors)
+            Assert.NotNull(druck)
+            Assert.True(druck.DruckJobID > 0)
+            Assert.Equal("B1", Scalar(man, "SELECT ChargeSerienNr FROM abaDruckChargenSerienNr WHERE ID = " & druck.DruckJobID))
+            Assert.Equal(2L, Scalar(man, "SELECT AnzahlEtiketten FROM abaDruckChargenSerienNr WHERE ID = " & druck.DruckJobID))
+        End Using
+    End Sub
+
+End Class
