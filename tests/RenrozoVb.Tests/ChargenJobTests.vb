@@ -242,3 +242,31 @@ Public Class ProbenEtikettTests
     End Sub
 
 End Class
+
+Public Class AnalyseTests
+
+    ' VRNZ-24: an analysis of batch B1 (pH 7) is saved with the rating of the first rating row it meets (< 5: no, <= 10:
+    ' rating 2), loads again with value and rating, and is deleted.
+    <Fact>
+    Public Sub AnalysisSavedRatedLoadedDeleted()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Dim a As New dalnoViaAnalyse
+            a.Initialize(man, 1)
+            a.Artikelnummer = "CH-ART"
+            a.AuspraegungID = 0
+            a.Charge = "B1"
+            a.IstwertNum = 7D
+            Assert.True(a.Save(errors))
+            Assert.Equal(2D, a.Bewertung)
+            Dim b As New dalnoViaAnalyse
+            b.Initialize(man, 1)
+            Assert.True(b.Load(a.AnalysenID, errors))
+            Assert.Equal(7D, b.IstwertNum)
+            Assert.Equal(2D, b.Bewertung)
+            Assert.True(b.Delete(a.AnalysenID, errors))
+            Assert.Equal(0L, Scalar(man, "SELECT COUNT(*) FROM dalnoViaAnalysen WHERE Charge = 'B1'"))
+        End Using
+    End Sub
+
+End Class

@@ -115,3 +115,10 @@ INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Cha
 GO
 INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Charge, Menge) VALUES (1, 5003, 2026, 1, 'B2', 10)
 GO
+-- VRNZ-24: numeric characteristic 1 (pH) of CH-ART rated: below 5 -> 1, up to 10 -> 2
+INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, Aktiv, Nks, Type, Size) VALUES (1, 1, 'pH-Wert', -1, 2, 5, 0)
+GO
+INSERT INTO abaArtikelAnalysenMerkmaleBew (Mandant, Artikelnummer, AuspraegungID, MerkmalID, Operator, WertNum, Bewertung) VALUES (1, 'CH-ART', 0, 1, '<', 5, 1)
+GO
+INSERT INTO abaArtikelAnalysenMerkmaleBew (Mandant, Artikelnummer, AuspraegungID, MerkmalID, Operator, WertNum, Bewertung) VALUES (1, 'CH-ART', 0, 1, '<=', 10, 2)
+GO
