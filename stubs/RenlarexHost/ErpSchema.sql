@@ -3351,3 +3351,23 @@ CREATE TABLE ELBELORBuchungserfassungSitzungen (
     Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, Journal smallint NULL, IstOffen smallint NULL,
     PRIMARY KEY (Mandant, Sitzung))
 GO
+-- 173/018 (RENROZO batches in VB): open items of financial accounting flagged for clarification by the release state of
+-- the delivered batches (BasicFunctions.SetStatusOffenerPosten/Reverse), the documents' accounting transaction and the
+-- purchase document types that require proof of origin
+CREATE TABLE ELBELOROpHauptsatz (
+    Mandant smallint NOT NULL,
+    Tan int NOT NULL,
+    Kto varchar(255) NULL,
+    Klaerung smallint NULL,
+    IstAusgebucht smallint NULL,
+    Memo varchar(max) NULL,
+    PRIMARY KEY (Mandant, Tan)
+)
+GO
+ALTER TABLE ELBELOREKBelege ADD FibuTAN int NULL
+GO
+ALTER TABLE ELBELOREKBelegarten ADD MitNachweisPflicht smallint NULL
+GO
+-- 018 (batch expiry from the material withdrawals) reads the batches under the ERP's view name
+CREATE VIEW KHKChargen AS SELECT * FROM ELBELORChargen
+GO
