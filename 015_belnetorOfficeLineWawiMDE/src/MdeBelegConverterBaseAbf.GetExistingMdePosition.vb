@@ -11,7 +11,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
         Dim einst As belnetor.Mde.Grundlagen.MdeBelegartenFreigabeEinstellungenPositionenItem = FreigabeEinstellungenPosition
         If einst Is Nothing Then Return Nothing
 
-        Dim kandidaten As IList(Of MdeBelegPosition) = New List(Of MdeBelegPosition)
+        Dim kandidaten As New List(Of MdeBelegPosition)
         If mdePosParent Is Nothing Then
             kandidaten.AddRange(MdeBeleg.MdePositionen)
         Else
@@ -30,8 +30,8 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
             End If
             If einst.LagerplatzId AndAlso Not Object.Equals(platzId, mdePos.LagerplatzID) Then Continue For
             If einst.Standort OrElse einst.Lager Then
-                Dim platzItem As LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(Man, platzId, LagerplatzCache)
-                Dim mdePlatzItem As LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(Man, mdePos.LagerplatzID, LagerplatzCache)
+                Dim platzItem As BusinessLogic.LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(Man, platzId, LagerplatzCache)
+                Dim mdePlatzItem As BusinessLogic.LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(Man, mdePos.LagerplatzID, LagerplatzCache)
                 If platzItem IsNot Nothing AndAlso mdePlatzItem IsNot Nothing Then
                     If einst.Lager AndAlso Not Object.Equals(platzItem.Lagerkennung, mdePlatzItem.Lagerkennung) Then Continue For
                     If einst.Standort AndAlso Not Object.Equals(platzItem.Standort, mdePlatzItem.Standort) Then Continue For

@@ -227,7 +227,7 @@ Partial Public Class MdeBelegHelper
 
             ' Runs before empty entries are removed and before the over-delivery check, so those
             ' steps see the copy as changed here.
-            If MdeBelegarten.MdeBelegArt(_man, VorbereiteterMdeBeleg.MdeBelegKennzeichen).ToleranzModus <> belnetor.OfficeLine.Wawi.MDE.ToleranzModus.TMNone Then
+            If MdeBelegarten.MdeBelegArt(_man, VorbereiteterMdeBeleg.MdeBelegKennzeichen).ToleranzModus <> MdeEnum.MdeToleranzModus.Keine Then
 
                 ' The engine collects errors in its own ApplicationStateInfo; they are copied into
                 ' Errors only if there are any. Its bookings are appended to
@@ -270,7 +270,7 @@ Partial Public Class MdeBelegHelper
                 Throw New OfficeLineException(25020, "zwischen Kommissionierung fehlgeschlagen.", ex)
             End Try
 
-            If _mdeBelegartHelper.BelegArt.OnlineProduktionModus <> OnlineProduktionModus.None Then
+            If _mdeBelegartHelper.BelegArt.OnlineProduktionModus <> MdeOnlineProduktionModus.None Then
                 If Not prepareOnlineProduktion() Then
                     Debug.Print("Online-Produktion fehlgeschlagen.")
                     Throw New OfficeLineException(25020, "Online-Produktion fehlgeschlagen.")

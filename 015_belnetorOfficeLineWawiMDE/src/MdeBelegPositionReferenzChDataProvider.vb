@@ -65,7 +65,7 @@ Public Class MdeBelegPositionReferenzChDataProvider
     Public Shared Sub Save(ByVal man As Mandant, ByVal mdePosRefCh As MdePositionRefCh, ByVal saveMode As MdeEnum.MDE_SAVE_MODE)
         Try
             'TAN vergeben
-            If mdePosRefCh.MdeBelPosChID <= 0 Then mdePosRefCh.MdeBelPosChID = BasicFunctions.GetBelnetorTan(man, "abaMdeBelegePositionenReferenzCh", 1)
+            If mdePosRefCh.MdeBelPosChID <= 0 Then mdePosRefCh.MdeBelPosChID = Integration.BasicFunctions.GetBelnetorTan(man, "abaMdeBelegePositionenReferenzCh", 1)
 
             'sichern
             SqlMdeBelegPositionReferenzCh.SaveCommand(man, mdePosRefCh, saveMode).ExecuteNonQuery()

@@ -83,7 +83,7 @@ Partial Public Class MdeBuildAbf
 			End If
 
 			' Online-Produktion: Daten speichern
-			If Not Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus = MdeOnlineProduktionModus.keine Then
+			If Not Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus = MdeEnum.MdeOnlineProduktionModus.None Then
 				' On failure, retVal stays False and bIsTransaction stays True, so the Finally
 				' block rolls the transaction back.
 				If Not SaveOnlineProduktion() Then
@@ -198,7 +198,7 @@ Partial Public Class MdeBuildAbf
 
 				' Save receives the negation of TrotzWarnungSpeichern.
 				If beleg.Save(Not Me.TrotzWarnungSpeichern) Then
-					If Not Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus = MdeOnlineProduktionModus.keine Then
+					If Not Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus = MdeEnum.MdeOnlineProduktionModus.None Then
 						Try
 							' A failure here is logged and marks a post error, but it does not
 							' undo the document save that already succeeded.
@@ -325,7 +325,7 @@ Partial Public Class MdeBuildAbf
 	''' <paramref name="beleg" />
 	''' <paramref name="istVerarbeitet" />
 	''' -----------------------------------------------------------------------------------------------------------
-	Private Sub UpdateBelegStatus(ByVal beleg As Beleg, ByVal istVerarbeitet As Boolean)
+	Private Overloads Sub UpdateBelegStatus(ByVal beleg As Beleg, ByVal istVerarbeitet As Boolean)
 		Try
 			' Flag "verarbeitet" setzen ODER zurücknehmen ("")
 			Dim belegNr As String
@@ -362,7 +362,7 @@ Partial Public Class MdeBuildAbf
 							For j As Integer = 0 To mdePos.MdePosReferenzen.Count - 1
 								Dim mdePosRef As MdePositionReferenz = mdePos.MdePosReferenzen.Item(j)
 
-								If (ToInt32(posNoChild.UserDefinedProperty("USER_ReferenzBelPosID")) = mdePosRef.ReferenzBelPosId) Then
+								If (ConversionHelper.ToInt32(posNoChild.UserDefinedProperty("USER_ReferenzBelPosID")) = mdePosRef.ReferenzBelPosId) Then
 									posFound = True
 
 									UpdatePosReferenzStatus(istVerarbeitet, mdePosRef, belegHandle, belegNr, posNoChild.Handle)
@@ -427,7 +427,7 @@ Partial Public Class MdeBuildAbf
 			' If the column cannot be read, referenzBelPosId stays 0. No reference with an ID
 			' greater than 0 can then match.
 			Try
-				referenzBelPosId = ToInt32(posMain.UserDefinedProperty("USER_ReferenzBelPosID"))
+				referenzBelPosId = ConversionHelper.ToInt32(posMain.UserDefinedProperty("USER_ReferenzBelPosID"))
 			Catch
 				' Spalte möglicherweise nicht vorhanden
 			End Try

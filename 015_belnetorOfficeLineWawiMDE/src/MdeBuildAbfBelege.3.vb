@@ -161,7 +161,7 @@ Partial Public Class MdeBuildAbfBelege
                 '
                 ' Besonderheit für Abf-Beleg bei Onlineproduktion.
                 '
-                If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> mdeBelegOnlineProduktionsModus.mdeBelOnProdModNone Then
+                If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeOnlineProduktionModus.None Then
                     If Not Me.SaveOnlineProduktion() Then cancel = True
                 End If
                 ' //////////////// SPEICHERN DES BELEGS /////////////////
@@ -248,7 +248,7 @@ Partial Public Class MdeBuildAbfBelege
                     '
                     ' SUCCESS!
                     '
-                    If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> mdeBelegOnlineProduktionsModus.mdeBelOnProdModNone Then
+                    If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeOnlineProduktionModus.None Then
                         Try
                             ' A failure here only sets cancel. The saved document is undone only
                             ' when this method owns the transaction.
@@ -414,7 +414,7 @@ Partial Public Class MdeBuildAbfBelege
     ''' Links each document position to the MDE position references that carry the same
     ''' ReferenzBelPosID. Exceptions are logged to Errors and not rethrown.
     ''' </summary>
-    Public Sub UpdateBelegStatus(ByVal istVerarbeitet As Boolean)
+    Public Overloads Sub UpdateBelegStatus(ByVal istVerarbeitet As Boolean)
         Try
             Dim abfBelHandle As Integer = 0
             Dim abfBelnummerFormatiert As String = String.Empty

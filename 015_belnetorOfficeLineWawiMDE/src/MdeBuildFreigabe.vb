@@ -496,7 +496,7 @@ Public Class MdeBuildFreigabe
             Next
 
             ''alle StücklistenPositionen parsen
-            If Not mdePos.StuecklistenTyp = MdeEnum.aoMdeStuecklistenTypen.MdeStuecklistenTypNone Then
+            If Not mdePos.StuecklistenTyp = MdeEnum.MdeStuecklistenTypen.MdeStuecklistenTypKeineStueckliste Then
                 For Each mdeCompPosAlt As MdeBelegPosition In mdePos.Stueckliste
                     ' Bill of materials components are handled recursively with the same rule as
                     ' top-level positions.

@@ -96,7 +96,7 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
                 ' A Nothing result without errors means every reference was skipped, and this
                 ' still counts as success.
                 If lpb Is Nothing And Me.Errors.Count > 0 Then Return False
-                If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.ONLINEPRODUKTION_MODUS.NO_ONLINEPRODUKTION Then
+                If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.MdeOnlineProduktionModus.None Then
                 End If
             End If
         Else
@@ -417,7 +417,7 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
             End If
 
             If Not saveError Then
-                If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.ONLINEPRODUKTION_MODUS.NO_ONLINEPRODUKTION Then
+                If Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.MdeOnlineProduktionModus.None Then
                     If Not SaveOnlineProduktion() Then saveError = True
                 End If
             End If
@@ -569,7 +569,7 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
 
             ' -------------------------------------------
 
-            If Not saveError AndAlso Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.ONLINEPRODUKTION_MODUS.NO_ONLINEPRODUKTION Then
+            If Not saveError AndAlso Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.MdeOnlineProduktionModus.None Then
                 Try
                     Me.MdeOnlineProduktionItemDataProvider.Save(Me.Man, Me.MdeBelegHelper.MdeOnlineProduktionCollection)
                 Catch ex As Exception

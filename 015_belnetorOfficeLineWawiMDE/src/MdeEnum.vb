@@ -802,6 +802,8 @@ Public Class MdeEnum
 		SECURITY_APP_LADUNGSTRAEGER = 66
 		SECURITY_APP_VERLEIHUNG = 8
 		SECURITY_APP_SERIENNUMMERN = 92
+		' name of MdeBuildInventur (015)
+		Inventur = SECURITY_APP_MDE_INV
 	End Enum
 #End Region
 
@@ -881,6 +883,8 @@ Public Class MdeEnum
 		Vorgang
 		''' <remarks>FMOL-65049 (Sollbeleg)</remarks>
 		Sollbeleg
+		' name of MdeBuildAbfBelege (015)
+		NichtFortsetzen = None
 	End Enum
 
 #End Region
@@ -948,6 +952,8 @@ Public Class MdeEnum
 		None
 		MinimaleLosgroesse
 		MaximaleLosgroesse
+		' name of the PPS converter (015)
+		KeineLosgroesse = None
 	End Enum
 #End Region
 

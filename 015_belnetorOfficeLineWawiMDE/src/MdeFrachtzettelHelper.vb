@@ -263,7 +263,7 @@ Public Class MdeFrachtzettelHelper
             ' share it, and a second Prepare call on the same instance reuses it.
             If _jobID <= 0 Then
                 ' Steht bereit ...
-                _jobID = GetBelnetorTan(_man, "obvetorMdePackliste", 1)
+                _jobID = Integration.BasicFunctions.GetBelnetorTan(_man, "obvetorMdePackliste", 1)
             End If
 
             ' InsertBefehl erzeugen
@@ -337,7 +337,7 @@ Public Class MdeFrachtzettelHelper
             ' share it, and a second Prepare call on the same instance reuses it.
             If _jobID <= 0 Then
                 ' Steht bereit ...
-                _jobID = GetBelnetorTan(_man, "obvetorMdePackliste", 1)
+                _jobID = Integration.BasicFunctions.GetBelnetorTan(_man, "obvetorMdePackliste", 1)
             End If
 
             ' InsertBefehl erzeugen

@@ -124,7 +124,7 @@ Partial Public Class MdeKommLagerFuellen
             Dim arrBelegkey As String() = strBeleg.Split(strSeperator.ToCharArray)
 
             Dim mdeKommBeleg As New MdeBeleg
-            mdeKommBeleg.Initialize(_mandant, BasicFunctions.ManJahr, "")
+            mdeKommBeleg.Initialize(_mandant, Integration.BasicFunctions.ManJahr, "")
             ' A document that fails to load is skipped without an error entry.
             If mdeKommBeleg.Load(ConversionHelper.ToString(arrBelegkey(0)),
                                 ConversionHelper.ToInt32(arrBelegkey(1)),
@@ -248,7 +248,7 @@ Partial Public Class MdeKommLagerFuellen
                 End If
 
                 mdeKommBeleg = New MdeBeleg
-                mdeKommBeleg.Initialize(_mandant, BasicFunctions.ManJahr, "")
+                mdeKommBeleg.Initialize(_mandant, Integration.BasicFunctions.ManJahr, "")
                 If mdeKommBeleg.Load(
                 ConversionHelper.ToString(rs.Item("MachineID")),
                 ConversionHelper.ToInt32(rs.Item("SessionID")), CType(rs.Item("MdeBelID"), Long),

@@ -32,6 +32,8 @@ Partial Public Class MdeKommLagerFuellen
     Public Enum MdeKommLagerCalcMode
         MdeKommLagerCalcModeBedarf = 0
         MdeKommLagerCalcModeBestand = 1
+        ' name of MdeKommLagerFuellen.4: the quantity according to demand
+        MdeKommLagerCalcModeMengeLaut = MdeKommLagerCalcModeBedarf
     End Enum
 
     Public Enum MdeKommLagerplatzZuordnungsart

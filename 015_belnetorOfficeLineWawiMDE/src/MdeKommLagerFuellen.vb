@@ -121,7 +121,7 @@ Partial Public Class MdeKommLagerFuellen
             If _mdeProtokoll Is Nothing Then
                 _mdeProtokoll = New MdeProtokoll
                 _mdeProtokoll.Initialize(_mandant)
-                _mdeProtokoll.JobID = GetBelnetorTan(_mandant, "abaMdeProtokoll", 1)
+                _mdeProtokoll.JobID = Integration.BasicFunctions.GetBelnetorTan(_mandant, "abaMdeProtokoll", 1)
                 _mdeProtokoll.lProtokollTyp = MdeEnum.MDE_PROTOKOLL_TYPEN.MDE_PROTOKOLL_TYP_MDE_BELEG
             End If
             Return _mdeProtokoll

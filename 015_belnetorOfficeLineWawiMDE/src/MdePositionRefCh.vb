@@ -352,7 +352,7 @@ Public Class MdePositionRefCh
         ' abaMdeBelegePositionenReferenzCh. It goes through the property rather than the
         ' field, so every analysis receives the new key before the save command runs.
         If _mdeBelPosChId <= 0 Then
-            MdeBelPosChID = GetBelnetorTan(_man, "abaMdeBelegePositionenReferenzCh", 1)
+            MdeBelPosChID = Integration.BasicFunctions.GetBelnetorTan(_man, "abaMdeBelegePositionenReferenzCh", 1)
         End If
 
         ' The passed change number is taken over only in archive mode, through the property so

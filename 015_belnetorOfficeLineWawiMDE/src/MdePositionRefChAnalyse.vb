@@ -620,9 +620,9 @@ Public Class MdePositionRefChAnalyse
         ChekFieldSize = True
         Dim overflowfield As String = String.Empty
         On Error GoTo L1
-        If BasicFunctions.OverFieldSize(_man, tableName, "MdeFehler", Me.Fehler(), overflowfield, True) Then Exit Function
-        If BasicFunctions.OverFieldSize(_man, tableName, "Bemerkungen", _bemerkungen, overflowfield, True) Then GoTo L1
-        If BasicFunctions.OverFieldSize(_man, tableName, "Bearbeiter", _bearbeiter, overflowfield, True) Then GoTo L1
+        If MdeBasicFunctions.OverFieldSize(_man, tableName, "MdeFehler", Me.Fehler(), overflowfield, True) Then Exit Function
+        If MdeBasicFunctions.OverFieldSize(_man, tableName, "Bemerkungen", _bemerkungen, overflowfield, True) Then GoTo L1
+        If MdeBasicFunctions.OverFieldSize(_man, tableName, "Bearbeiter", _bearbeiter, overflowfield, True) Then GoTo L1
         Exit Function
 L1:
         Return False

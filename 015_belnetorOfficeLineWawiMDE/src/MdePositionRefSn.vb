@@ -248,7 +248,7 @@ Public Class MdePositionRefSn
         ' A key of zero or less counts as unassigned, and a new one is drawn from the counter for
         ' this table. If the command below throws, the drawn key stays on the object and a retry
         ' reuses it.
-        If _mdeBelPosSnId <= 0 Then mdeBelPosSnId = BasicFunctions.GetBelnetorTan(_man, "abaMdeBelegePositionenReferenzSn", 1)
+        If _mdeBelPosSnId <= 0 Then mdeBelPosSnId = Integration.BasicFunctions.GetBelnetorTan(_man, "abaMdeBelegePositionenReferenzSn", 1)
 
         ' The change number is taken over only in archive mode. Other modes keep the current one.
         If (lSaveMode = MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_ARCHIVE) Then Me.AenderungsNummer = aenderungsNummer

@@ -114,7 +114,7 @@ Public Class MdeProtokoll
       ' A job ID of zero or less counts as unassigned. The setter pushes the new ID to every item
       ' before they are saved.
       If (JobID <= 0) Then
-         JobID = BasicFunctions.GetBelnetorTan(_man, "abaMdeProtokoll", 1)
+         JobID = Integration.BasicFunctions.GetBelnetorTan(_man, "abaMdeProtokoll", 1)
       End If
 
       Dim sema As Renlarex.Core.MultiUser.Semaphore

@@ -182,7 +182,7 @@ Public Class SqlMdeBelegPositionReferenzChAnalyse
         End If
 
         command.AppendInParameter("MdeFehler", GetType(String), mdePosRefChAnalyse.Fehler)
-        command.AppendInParameter("MdeWarnungen", GetType(String), mdePosRefChAnalyse.Warning)
+        command.AppendInParameter("MdeWarnungen", GetType(String), mdePosRefChAnalyse.Warnungen)
 
         If (saveMode = MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_ARCHIVE) Then command.AppendInParameter("AenderungsNr", GetType(Int32), mdePosRefChAnalyse.AenderungsNummer)
 

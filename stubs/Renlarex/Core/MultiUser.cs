@@ -22,7 +22,10 @@ namespace Renlarex.Core.MultiUser
         SingleUserAccess = Exclusive,
         /// <summary>Exclusive; a second holder fails at once.</summary>
         ExclusiveWithoutWait = 6,
-        WriteExclusive = Exclusive
+        WriteExclusive = Exclusive,
+        // names of the MDE release (015): the document lock that fails at once, the lock of a log job being archived
+        ExclusiveNoWait = ExclusiveWithoutWait,
+        LOCK_MODE_ARCHIVE = Exclusive
     }
 
     public class Semaphore : IDisposable

@@ -14,6 +14,10 @@ namespace Renlarex.Licensing.OfficeLine
         /// <summary>Article variants (names of 063).</summary>
         AuspraegungFunktionalitaet = 65536,
         /// <summary>Storage places (173).</summary>
-        UseLagerplatzdaten = 131072
+        UseLagerplatzdaten = 131072,
+        /// <summary>Storage options, storage-place kinds of an article, the withdrawal method (015).</summary>
+        Lageroption = 262144,
+        ArtikelLagerLagerungsort = 524288,
+        Entnahmeverfahren = 1048576
     }
 }

@@ -18,7 +18,9 @@ namespace Renlarex.OfficeLine.Data
         /// <summary>The ADO name of Open.</summary>
         adStateOpen = Open,
         /// <summary>The name 023 gives Open.</summary>
-        RSTATE_OPEN = Open
+        RSTATE_OPEN = Open,
+        /// <summary>The name 015 gives Open.</summary>
+        GenericRecordsetOpen = Open
     }
 
     public interface IGenericRecordset : IGenericRecord, IDisposable

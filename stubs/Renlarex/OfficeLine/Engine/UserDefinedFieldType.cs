@@ -32,6 +32,21 @@ namespace Renlarex.OfficeLine.Engine
         IntegerValue = Number,
         CurrencyValue = Price,
         DateTimeValue = Dates,
-        StringValue = Text
+        StringValue = Text,
+        // names of the MDE document SQL (015): lookup/short, integer, decimal, date, text fields
+        Selection = Byte,
+        NumberSelection = SmallNumber,
+        IntegerNumber = Number,
+        DecimalNumber = Price,
+        tdLookup = Byte,
+        tdShort = SmallNumber,
+        tdInteger = Number,
+        tdDouble = Price,
+        tdDate = Dates,
+        tdText = Text,
+        Zahl = SmallNumber,
+        LogischerWert = Flag,
+        IdNr = Number,
+        Dezimalzahl = Price
     }
 }

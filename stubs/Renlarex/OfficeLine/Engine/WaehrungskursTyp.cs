@@ -7,6 +7,9 @@ namespace Renlarex.OfficeLine.Engine
         Primaer = 1,
         Verkauf = 2,
         Einkauf = 3,
-        AktuellesMonatsMittel = 4
+        AktuellesMonatsMittel = 4,
+        // names of the MDE build engines (015): the document's rate for its period
+        Beleg = Standard,
+        Euro = Standard
     }
 }

@@ -10,6 +10,8 @@ namespace Renlarex.OfficeLine.Data.Entities
         // 086 saves a production order whose empty user fields are left as they are
         IgnoreNullableUserDefinedFieldsNovalid = 8,
         // name of the availability (101)
-        SaveAnyway = ForceDatabaseSave
+        SaveAnyway = ForceDatabaseSave,
+        // 015 saves a count-list position without raising the entity's events
+        NoFire = 16
     }
 }

@@ -16,6 +16,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Nichts = 0, Abbuchung = 87, Nachschub = Fertigungsauftrag, Reserve = 88, BestellteReserve = 90,
         // names of the MDE pallets (078): a customer's reservation; the pallet reservations an MDE document makes again for
         // its reference document and the ones it makes itself (078 deletes both kinds, so they stay distinct)
-        Kunde = Kundenauftrag, WARESRSVOFADCH = 91, WARESRSVMDE = 92
+        Kunde = Kundenauftrag, WARESRSVOFADCH = 91, WARESRSVMDE = 92,
+        // name of the MDE reservations (015): a production order
+        ProdAuftrag = Fertigungsauftrag
     }
 }

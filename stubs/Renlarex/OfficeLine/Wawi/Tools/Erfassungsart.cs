@@ -99,6 +99,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         EK_Bestellung = Einkauf,
         ErfVonBeschaffung = Einkauf,
         Lieferant = Einkauf,
-        PPS_Fertigungsauftrag = 4600
+        PPS_Fertigungsauftrag = 4600,
+        // names of the MDE build engines (015): a purchase document, the invoicing capture
+        EinkaufBeleg = Einkauf,
+        Faktura = Rechnung
     }
 }
