@@ -47,7 +47,7 @@ Public Class MbeBuildMaterialverbrauch
             If Not Me.MdeBeleg.Errors Is Me.Errors Then Me.Errors.CopyTo(Me.MdeBeleg.Errors)
             SaveBelegStatus()
         Catch ex As Exception
-            Tools.LogError(ex, Me.Errors)
+            Integration.Tools.LogError(ex, Me.Errors)
         Finally
             OnMeterRemove(New EventArgs())
         End Try
@@ -125,7 +125,7 @@ Public Class MbeBuildMaterialverbrauch
 
             result = Not hasError
         Catch ex As Exception
-            Tools.LogError(ex, Me.Errors)
+            Integration.Tools.LogError(ex, Me.Errors)
         Finally
             ' Reached only after an exception or a cancel, because a commit clears the flag.
             If inTransaction Then
@@ -203,7 +203,7 @@ Public Class MbeBuildMaterialverbrauch
                     Catch ex As Exception
                         ' A failing palette is logged and the loop continues, but the logged error
                         ' stops the save.
-                        Tools.LogError(ex, Me.Errors)
+                        Integration.Tools.LogError(ex, Me.Errors)
                     End Try
                 Next
             Next

@@ -113,7 +113,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
     ''' <param name="erfassungsart">Quell-Erfassungsart</param>
     ''' <param name="modeAutoFreigabe">Manuelle oder automatische Freigabe (Eingangsrechnung wurde mit dem Modus (MDE_BELEGFREIGABE_AUTO_IMPORT_MODE_AUTOFREIGABE) Automatikfreigabe durchgeführt</param>
     ''' <returns>True bei Erfolg, False sonst</returns>
-    Overridable Function Initialize(ByVal man As Mandant, ByVal belegjahr As Short, ByVal mdeBelegart As String, ByVal erfassungsart As Erfassungsart, ByVal modeAutoFreigabe As MdeEnum.MDE_BELEGFREIGABE_AUTO_IMPORT_MODES, ByVal suppressMessages As Boolean, ByVal message As Message, ByVal errors As ApplicationStateInfo) As Boolean
+    Overridable Overloads Function Initialize(ByVal man As Mandant, ByVal belegjahr As Short, ByVal mdeBelegart As String, ByVal erfassungsart As Erfassungsart, ByVal modeAutoFreigabe As MdeEnum.MDE_BELEGFREIGABE_AUTO_IMPORT_MODES, ByVal suppressMessages As Boolean, ByVal message As Message, ByVal errors As ApplicationStateInfo) As Boolean
         Try
             If erfassungsart = Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Unbekannt Then
                 Throw New ArgumentNullException("Erfassungsart")

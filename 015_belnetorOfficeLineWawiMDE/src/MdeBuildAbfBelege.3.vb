@@ -120,7 +120,7 @@ Partial Public Class MdeBuildAbfBelege
                     End If
 
                     '' Vorgänger auslesen
-                    Dim posVor As BelegPosition = posAbf.GARRITIXProperties.ObjectValues("VorPosReplaced")
+                    Dim posVor As BelegEngine.BelegPosition = posAbf.GARRITIXProperties.ObjectValues("VorPosReplaced")
 
                     ' Sets GGErfuellt = -1 on every successor row whose VorPosID is the replaced
                     ' predecessor position. When useOwnTransaction is set, this runs inside the
@@ -168,7 +168,7 @@ Partial Public Class MdeBuildAbfBelege
 
                 ' Ausgabe der Positionen des Abfbelegs
                 Debug.Print("ABF-Beleg mit {0} Positionen speichern:", Me.Beleg.Positionen.Count)
-                For Each p As BelegPosition In Me.Beleg.Positionen
+                For Each p As BelegEngine.BelegPosition In Me.Beleg.Positionen
                     Debug.Print("Pos. {0}: Postyp '{1}', Artikel '{2}' ('{3})', Menge/M.Basis '{4}'/'{5}', Ch.pflicht '{6}'",
                                 p.Positionsnummer, p.Positionstyp, p.Artikelnummer, p.Bezeichnung1, p.Menge, p.MengeBasis, p.ChargenPflicht)
                     ' Lagerplatzdaten anzeigen.
@@ -504,8 +504,8 @@ Partial Public Class MdeBuildAbfBelege
         mdePosRef.Parent.Artikelnummer = hauptartikelnummer
         mdePosRef.Parent.AuspraegungID = hauptAuspraegungID
         Dim posAlt As AbfBelegPositionsBaseElement = Nothing
-        Dim positionenHaupt As BelegPosition = Nothing
-        Dim positionenErsatz As BelegPosition = Nothing
+        Dim positionenHaupt As BelegEngine.BelegPosition = Nothing
+        Dim positionenErsatz As BelegEngine.BelegPosition = Nothing
         Dim positionIndex As Int32
 
         posAlt = GetAbfBelegPosition(aktuellerMandant, mdePosRef, fehlerInfo, zusammenfassen, ignoreReferenzBelPosId)
@@ -557,7 +557,7 @@ Partial Public Class MdeBuildAbfBelege
             ' Die positionen in der Liste des Zielbelegs ersetzen. Hauptposition 
             ' muss erhalten bleiben.
             For i As Int32 = Me.Beleg.Positionen.Count - 1 To 0 Step -1
-                Dim position As BelegPosition = Me.Beleg.Positionen.Item(i)
+                Dim position As BelegEngine.BelegPosition = Me.Beleg.Positionen.Item(i)
                 If position Is positionenHaupt Then
                     positionIndex = i
                     Me.Beleg.Positionen.RemoveAt(i)

@@ -977,6 +977,14 @@ Public Class MdeEnum
 	End Enum
 #End Region
 
+	''' <summary>Delivery-date check of the release (BehaviourConfiguration.CheckLieferterminMode, the numbers of 075's
+	''' BelegPositionLieferterminCheckMode): no check, message only, message and stop.</summary>
+	Public Enum MdeBelegfreigabeChBoxMode As Short
+		Unchecked = 0
+		Indeterminate = 1
+		Checked = 2
+	End Enum
+
 End Class
 
 

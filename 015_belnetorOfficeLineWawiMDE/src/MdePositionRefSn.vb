@@ -278,7 +278,7 @@ Public Class MdePositionRefSn
          Errors.Clear()
          _dirty = False
       Catch ex As Exception
-         Tools.LogError(ex, Errors)
+         Integration.Tools.LogError(ex, Errors)
       End Try
    End Sub
 
@@ -373,7 +373,7 @@ Public Class MdePositionRefSn
         Catch ex As Exception
             ' On an exception the copy stops part way. The error is logged into this object's
             ' Errors and not rethrown.
-            Tools.LogError(ex, Errors)
+            Integration.Tools.LogError(ex, Errors)
         End Try
     End Sub
 
@@ -403,7 +403,7 @@ Public Class MdePositionRefSn
                 Return bRet
             End If
         Catch ex As Exception
-            Tools.LogError(ex, Errors)
+            Integration.Tools.LogError(ex, Errors)
         End Try
         Return False
     End Function

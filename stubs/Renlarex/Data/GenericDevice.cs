@@ -355,6 +355,9 @@ namespace Renlarex.OfficeLine.Data
         public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(V(name));
         public DateTime? GetNullableDateTime(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (DateTime?)null : Renlarex.Core.Tools.ConversionHelper.ToDateTime(v); }
         public decimal? GetNullableDecimal(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (decimal?)null : Renlarex.Core.Tools.ConversionHelper.ToDecimal(v); }
+        public long GetInt64(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt64(V(name));
+        public int? GetNullableInt32(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (int?)null : Renlarex.Core.Tools.ConversionHelper.ToInt32(v); }
+        public bool? GetNullableDBBoolean(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (bool?)null : Renlarex.Core.Tools.ConversionHelper.ToBoolean(v); }
         public object this[int i] => _r[i];
         public object this[string name] => _r[name];
         public int Depth => _r.Depth;

@@ -139,7 +139,7 @@ namespace Renlarex.OfficeLine.Shared
 
         public void ForEach(Action<ApplicationStateInfoItem> action) => _items.ForEach(action);
 
-        public void AppendError(int number, string description, params object[] args)
+        public ApplicationStateInfoItem AppendError(int number, string description, params object[] args)
             => AppendError(number, args == null || args.Length == 0 ? description : string.Format(description, args));
 
         public string GetDescriptionSummary() => string.Join(Environment.NewLine, _items.Select(i => i.Description));

@@ -5,6 +5,8 @@ namespace Renlarex.Core.Tools
 {
     public static class StringHelper
     {
+        /// <summary>string.Format (015 builds its SQL texts with it).</summary>
+        public static string Format(string format, params object[] args) => string.Format(format, args);
         public static bool EqualsIgnCase(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 
         /// <summary>Puts the arguments in for the placeholders {0}, {1}, … and %1, %2, … of the text.</summary>

@@ -17,6 +17,10 @@ namespace Renlarex.OfficeLine.Data
         bool GetDBBoolean(string name);
         DateTime? GetNullableDateTime(string name);
         decimal? GetNullableDecimal(string name);
+        // read by the MDE back end (015)
+        long GetInt64(string name);
+        int? GetNullableInt32(string name);
+        bool? GetNullableDBBoolean(string name);
         bool IsDBNull(string name);
         /// <summary>The raw value of a column (125 reads its staging rows through the record).</summary>
         object GetValue(string name);

@@ -208,6 +208,9 @@ namespace Renlarex.OfficeLine.Data
         public bool GetDBBoolean(string name) => ConversionHelper.ToBoolean(this[name]);
         public DateTime? GetNullableDateTime(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (DateTime?)null : ConversionHelper.ToDateTime(v); }
         public decimal? GetNullableDecimal(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (decimal?)null : ConversionHelper.ToDecimal(v); }
+        public long GetInt64(string name) => ConversionHelper.ToInt64(this[name]);
+        public int? GetNullableInt32(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (int?)null : ConversionHelper.ToInt32(v); }
+        public bool? GetNullableDBBoolean(string name) { var v = this[name]; return ConversionHelper.IsNullValue(v) ? (bool?)null : ConversionHelper.ToBoolean(v); }
         public bool IsDBNull(string name) => ConversionHelper.IsNullValue(this[name]);
         public bool Contains(string name) => _ordinals.ContainsKey(name);
 

@@ -11,7 +11,7 @@ namespace Renlarex.OfficeLine.Shared
         /// a factor of 0 counts as 1. The result is rounded to nachkommastellen decimals; rundungsart is the host's
         /// rounding mode (0 = commercial, 1 up, 2 down).
         /// </summary>
-        public static decimal Transform(decimal menge, decimal faktor, bool toBasis, short nachkommastellen) => Transform(menge, faktor, toBasis, nachkommastellen, 0);
+        public static decimal Transform(decimal menge, decimal faktor, bool toBasis = false, short nachkommastellen = 28) => Transform(menge, faktor, toBasis, nachkommastellen, 0);
 
         public static decimal Transform(decimal menge, decimal faktor, bool toBasis, short nachkommastellen, short rundungsart)
         {

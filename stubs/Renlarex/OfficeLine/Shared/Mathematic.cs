@@ -5,6 +5,7 @@ namespace Renlarex.OfficeLine.Shared
 {
     public static class Mathematic
     {
+        public static decimal Min(decimal a, decimal b) => Math.Min(a, b);
         public static decimal Round(decimal value, int decimals) => Math.Round(value, decimals, MidpointRounding.AwayFromZero);
         public static double Round(double value, int decimals) => Math.Round(value, decimals, MidpointRounding.AwayFromZero);
         /// <summary>Without decimals given: to four places (as the VB pallet code 020 rounds the same figures).</summary>

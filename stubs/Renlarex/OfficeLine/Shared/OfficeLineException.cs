@@ -12,6 +12,7 @@ namespace Renlarex.OfficeLine.Shared
         public OfficeLineException(string message) : base(message) { }
         public OfficeLineException(string message, Exception innerException) : base(message, innerException) { }
         public OfficeLineException(int errorNumber, string message) : base(message) { ErrorNumber = errorNumber; }
+        public OfficeLineException(int errorNumber, string message, Exception innerException) : base(message, innerException) { ErrorNumber = errorNumber; }
         /// <summary>Kinds of error by number (078: a pallet line named by the hand-held is missing; the number 078 uses for its own checks).</summary>
         public enum ArtError { PmPalettePositionNichtVorhanden = 25020 }
         public OfficeLineException(ArtError art, string message) : this((int)art, message) { }

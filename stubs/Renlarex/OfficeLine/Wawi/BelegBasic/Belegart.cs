@@ -15,6 +15,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         /// <summary>The name of the document type on reports.</summary>
         public string BezeichnungReport => Bezeichnung;
         public bool Initialbeleg { get; set; }
+        /// <summary>A collective document type (015: then an MDE document's reference is not copied).</summary>
+        public bool Sammelbeleg { get; set; }
         public string Nummernkreis { get; set; }
         public bool FibuUebergabe { get; set; }
         public short VKProjekt { get; set; }

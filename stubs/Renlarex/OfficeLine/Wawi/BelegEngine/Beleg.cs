@@ -103,6 +103,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         internal string PositionTable => Table + "Positionen";
 
         public int Handle { get; set; }
+        /// <summary>The goods-receipt bin of the document (015 sets it from GARRITIX property belnetorLagerplatzBeleg).</summary>
+        public int LagerplatzHandleWareneingangslager { get; set; }
+        /// <summary>The info blocks printed on partial / final invoices (015 copies them from the reference document).</summary>
+        public string VKTeilrechnungsdruckInfoBlocks { get; set; }
+        public string VKSchlussrechnungsdruckInfoBlocks { get; set; }
         public int HandleNew => Handle;
         public int VorgangsHandleNew => VorgangsHandle;
         public int Belegnummer { get; set; }
@@ -197,7 +202,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             => VKUrsprungsHandleTemporaer = Math.Min(Math.Min(0, VKUrsprungsHandleTemporaer), Positionen.Select(p => p.VKUrsprungsHandle).DefaultIfEmpty(0).Min()) - 1;
 
         /// <summary>The number for a new position of the type at <paramref name="reihenfolge"/>: one more than the highest number so far.</summary>
-        public string GetNextPositionnumber(Positionstyp positionstyp, int reihenfolge, bool einfuegen)
+        public string GetNextPositionnumber(Positionstyp positionstyp, int reihenfolge, bool einfuegen = false)
             => (Positionen.Select(p => int.TryParse(p.Positionsnummer, out var n) ? n : 0).DefaultIfEmpty(0).Max() + 1).ToString(CultureInfo.InvariantCulture);
         public BelegZkdCollection ZKDs { get; set; } = new BelegZkdCollection();
         public BelegZuschlagCollection Zuschlaege { get; set; } = new BelegZuschlagCollection();

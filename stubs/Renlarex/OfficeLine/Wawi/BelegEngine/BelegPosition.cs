@@ -177,6 +177,15 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string VKGrundpreisMengeneinheit { get; set; } = string.Empty;
         public decimal VKMengeBasisGrundpreis { get; set; }
         public decimal VKUmrechnungsfaktorGrundpreisME { get; set; }
+        // called by the MDE build engines (015): the supplier's confirmed date, the quantity before a change, reserved
+        public DateTime EKBestaetigterTermin { get; set; }
+        public decimal MengeAlt { get; set; }
+        public bool VKIstReserviert { get; set; }
+        /// <summary>A copy of the parts list (015 keeps it over Calculate).</summary>
+        public BelegStuecklisteCollection CloneStueckliste() => CloneDataStuecklisteToStueckliste(Stueckliste);
+        /// <summary>The parts-list element's base quantity for <paramref name="mengeBasis"/> of this position: × its factor.</summary>
+        public void CalculateStuecklistenelement(decimal mengeBasis, BelegStueckliste element, bool mitUnterstueckliste)
+            => element.MengeBasis = mengeBasis * element.MengeFaktor;
         // frame contracts (RahmenvertragsHelper of 013)
         public decimal MengeBasisLoad { get; set; }
         public PosMerkmalTemp PosMerkmalTemp { get; set; }

@@ -29,6 +29,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             DeleteCollection.Add(pos);
         }
             /// <summary>Inserts at <paramref name="index"/> (-1: at the end), 101.</summary>
-        public void Insert(BelegPosition position, int index, bool vorher) => InsertWithoutNewHandle(position, index < 0 ? Count : index, vorher);
+        public BelegPosition Insert(BelegPosition position, int index, bool vorher) { InsertWithoutNewHandle(position, index < 0 ? Count : index, vorher); return position; }
 }
 }

@@ -7,6 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public int PlatzHandle { get; set; }
         /// <summary>The stock row (ELBELORLagerplatzbestaende.BestandsID).</summary>
         public int BestandsHandle { get; set; }
+        /// <summary>The bin handle the position had before (015 resets it to 0 for a new document).</summary>
+        public int LagerHandleOld { get; set; }
         public string Kurzbezeichnung { get; set; } = string.Empty;
         public string Mengeneinheit { get; set; }
         public int PicklistenPositionsHandle { get; set; }

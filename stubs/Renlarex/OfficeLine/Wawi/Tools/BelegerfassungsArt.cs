@@ -5,6 +5,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
     public enum BelegerfassungsArt
     {
         Verkauf = Erfassungsart.Verkauf,
-        Einkauf = Erfassungsart.Einkauf
+        Einkauf = Erfassungsart.Einkauf,
+        // names of the MDE build engines (015): external purchase document, internal outgoing invoice
+        extEK = Erfassungsart.Einkauf,
+        intAR = Erfassungsart.Rechnung
     }
 }

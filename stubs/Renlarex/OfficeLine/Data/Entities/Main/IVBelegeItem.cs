@@ -8,6 +8,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int ZaehllisteID { get; set; }
         public string Zaehlliste { get; set; }
         public System.DateTime? Zaehldatum { get; set; }
+        public System.DateTime? Erfassungsdatum { get; set; }
         public short? IstVerbucht { get; set; }
         public short? Inventurmethode { get; set; }
         public short InventurmethodeValue => Inventurmethode.GetValueOrDefault();

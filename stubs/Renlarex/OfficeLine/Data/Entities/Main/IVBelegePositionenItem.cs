@@ -40,6 +40,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string EANNummer { get; set; }
         public short? Sperrstatus { get; set; }
         public string Entnahmeverfahren { get; set; }
+        public string EntnahmeverfahrenValue => Entnahmeverfahren;
         public bool EditFlag { get; set; }
 
         /// <summary>The counted batches of the line (KHKIVBelegePositionenChargen), read on first use.</summary>
