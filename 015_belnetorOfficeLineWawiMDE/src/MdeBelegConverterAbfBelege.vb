@@ -227,7 +227,7 @@ Public Class MdeBelegConverterAbfBelege
                     strSql.AppendFormat(" AND BelPosID = {0}", pos)
                     ' Every lookup filters on Mandant and BelPosID. A missing position yields
                     ' the lookup's default values.
-                    stlType = DirectCast(Man.MainDevice.GenericConnection.Lookup.GetInt16("Stuecklistentyp ",
+                    stlType = CType(Man.MainDevice.GenericConnection.Lookup.GetInt16("Stuecklistentyp ",
                                                                                           "KHKVKBelegePositionen WITH (ReadUnCommitted)",
                                                                                           strSql.ToString), Renlarex.OfficeLine.Wawi.Tools.Stuecklistentyp)
 

@@ -46,7 +46,7 @@ Partial Public Class MdeBelegHelper
                                 lLP.PlatzHandle = lPosRef.ToLagerPos().PlatzHandle
                             End If
 
-                            lPosRefPal.PalettePosition = PalettenManager.KommBelegManager.InitColliPalette(lPos.Artikelnummer, lPos.AuspraegungID, lPos.Mengeneinheit, CType(lPos.MengeArt, MdeEnum.MdeMengenArten), lLP, Nothing)
+                            lPosRefPal.PalettePosition = PalettenManager.KommBelegManager.InitColliPalette(lPos.Artikelnummer, lPos.AuspraegungID, lPos.Mengeneinheit, CType(lPos.MengeArt, Renlarex.OfficeLine.Engine.ArtikelMengenart), lLP, Nothing)
                             lLP = Nothing
 
                             If lPosRefPal.PalettePosition IsNot Nothing Then
@@ -202,14 +202,14 @@ Partial Public Class MdeBelegHelper
                             ' A source pallet that is in stock supplies the origin storage
                             ' place of the position.
                             If lPR.MdePosRefPaletten(0).PalettePosition.ParentPalette.IstInBestand Then lPos.HerkunftsLPKennung = lPR.MdePosRefPaletten(0).PalettePosition.ParentPalette.LagerplatzID
-                            Dim lPP As IPalettePosition = PalettenManager.KommBelegManager.AddPosition(lPos.Artikelnummer, lPos.AuspraegungID, lPR.Menge, lPos.Mengeneinheit, CType(lPos.MengeArt, MdeEnum.MdeMengenArten), lPR.MengeBasis, lChargen, lPR.Seriennummern, lPR.MdePosRefPaletten(0).MdePosRefPalCollis.ToColliCollection, lPos.HerkunftsLPKennung, PalettenManager.KommBelegManager.CurrentKomBeleg.ResultPalette.LagerplatzID, lPR.MdePosRefPaletten(0).PalettePosition).ZielPalettePosition
+                            Dim lPP As IPalettePosition = PalettenManager.KommBelegManager.AddPosition(lPos.Artikelnummer, lPos.AuspraegungID, lPR.Menge, lPos.Mengeneinheit, CType(lPos.MengeArt, Renlarex.OfficeLine.Engine.ArtikelMengenart), lPR.MengeBasis, lChargen, lPR.Seriennummern, lPR.MdePosRefPaletten(0).MdePosRefPalCollis.ToColliCollection, lPos.HerkunftsLPKennung, PalettenManager.KommBelegManager.CurrentKomBeleg.ResultPalette.LagerplatzID, lPR.MdePosRefPaletten(0).PalettePosition).ZielPalettePosition
                             ' Each source pallet is recorded once, keyed by its CollectionKey.
                             ' The reference then points to the new target pallet position
                             ' instead of the source.
                             If Not Me.QuellPaletten.Contains(lPR.MdePosRefPaletten(0).Palette.CollectionKey) Then Me.QuellPaletten.Add(lPR.MdePosRefPaletten(0).Palette)
                             lPR.MdePosRefPaletten(0).PalettePosition = lPP
                         Else
-                            Dim lPP As IPalettePosition = PalettenManager.KommBelegManager.AddPosition(lPos.Artikelnummer, lPos.AuspraegungID, lPR.Menge, lPos.Mengeneinheit, CType(lPos.MengeArt, MdeEnum.MdeMengenArten), lPR.MengeBasis, lChargen, lPR.Seriennummern, Nothing, lPos.HerkunftsLPKennung, PalettenManager.KommBelegManager.CurrentKomBeleg.ResultPalette.LagerplatzID, Nothing).ZielPalettePosition
+                            Dim lPP As IPalettePosition = PalettenManager.KommBelegManager.AddPosition(lPos.Artikelnummer, lPos.AuspraegungID, lPR.Menge, lPos.Mengeneinheit, CType(lPos.MengeArt, Renlarex.OfficeLine.Engine.ArtikelMengenart), lPR.MengeBasis, lChargen, lPR.Seriennummern, Nothing, lPos.HerkunftsLPKennung, PalettenManager.KommBelegManager.CurrentKomBeleg.ResultPalette.LagerplatzID, Nothing).ZielPalettePosition
                             ' Without a source pallet, a new pallet entry is created from the
                             ' target position's shipping unit and document year.
                             Dim rPRP As MdePositionRefPal = lPR.AddMdePositionPalette(lPP.Versandeinheit, lPP.Belegjahr)

@@ -105,7 +105,7 @@ Partial Public Class MdeBelegHelper
 						If mdePosRef.MdePosRefPaletten.Count > 0 Then
 							' ... es sind positionierte Kommi-Paletten in der vorbereitung der MDE-Beleg-Paletten-Referenz vorhanden.
 							lZielKomPalettenPosition = PalettenManager.KommBelegManager.AddPosition(
-								 mdePos.Artikelnummer, mdePos.AuspraegungID, mdePosRef.Menge, mdePos.Mengeneinheit, CType(mdePos.MengeArt, Sage100.ArtikelMengenart),
+								 mdePos.Artikelnummer, mdePos.AuspraegungID, mdePosRef.Menge, mdePos.Mengeneinheit, CType(mdePos.MengeArt, Renlarex.OfficeLine.Engine.ArtikelMengenart),
 									 mdePosRef.MengeBasis, chargen, mdePosRef.Seriennummern, mdePosRef.MdePosRefPaletten(0).MdePosRefPalCollis.ToColliCollection,
 								 lPalLpID, PalettenManager.KommBelegManager.CurrentKomBeleg.ResultPalette.LagerplatzID, mdePosRef.MdePosRefPaletten(0).PalettePosition).ZielPalettePosition
 							' etwaige Quell-Palette hier ebenfalls eintragen. Sie ist die Quelle der PalettePosition (mdePosRef.MdePosRefPaletten(0).PalettePosition).
@@ -123,7 +123,7 @@ Partial Public Class MdeBelegHelper
 						Else
 							' ... es sind keine positionierten Kommi-Paletten in der MDE-Beleg-Paletten-Referenz hinterlegt.
 							lZielKomPalettenPosition = PalettenManager.KommBelegManager.AddPosition(
-								 mdePos.Artikelnummer, mdePos.AuspraegungID, mdePosRef.Menge, mdePos.Mengeneinheit, CType(mdePos.MengeArt, Sage100.ArtikelMengenart),
+								 mdePos.Artikelnummer, mdePos.AuspraegungID, mdePosRef.Menge, mdePos.Mengeneinheit, CType(mdePos.MengeArt, Renlarex.OfficeLine.Engine.ArtikelMengenart),
 									 mdePosRef.MengeBasis, chargen, mdePosRef.Seriennummern, Nothing,
 								 lPalLpID, PalettenManager.KommBelegManager.CurrentKomBeleg.ResultPalette.LagerplatzID, Nothing).ZielPalettePosition
 							' Quell-Palette.. und eintragen der Originalinfos und des Ziels in die Referenz

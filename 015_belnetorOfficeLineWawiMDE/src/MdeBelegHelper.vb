@@ -241,7 +241,7 @@ Partial Public Class MdeBelegHelper
             End If
 
             If (VorbereiteterMdeBeleg.ZielbelegDrucken <> 0) Then
-                If MdeBelegarten.MdeBelegartZielbelegFortsetzenModus(_man, VorbereiteterMdeBeleg.MdeBelegKennzeichen) <> belnetor.OfficeLine.Integration.ZielBelegDrucken.zbdNein Then
+                If MdeBelegarten.MdeBelegartZielbelegFortsetzenModus(_man, VorbereiteterMdeBeleg.MdeBelegKennzeichen) <> MdeEnum.MdeZielbelegFortsetzenModus.None Then
                     ' When printing is requested and the document type's continuation mode allows
                     ' it, the copy takes the real document's print setting.
                     If RealMdeBeleg.ZielbelegDrucken <> VorbereiteterMdeBeleg.ZielbelegDrucken Then

@@ -89,7 +89,7 @@ Partial Public Class MdeKommLagerFuellen
 
                 ' Becomes negative if the blocked quantity is larger than the bin stock.
                 .Item("BestandLager") = paletteMenge - laptopMenge
-                .Item("BestandBasis") = _artHelper.GetMengeBasis(ConversionHelper.ToDecimal(.Item("BestandLager")), ArtikelMengenart.Lagereinheit)
+                .Item("BestandBasis") = _artHelper.GetMengeBasis(ConversionHelper.ToDecimal(.Item("BestandLager")), Renlarex.OfficeLine.Engine.ArtikelMengenart.Lagereinheit)
 
                 details = rs.GetDecimal("GesamtBestand")
 
@@ -106,7 +106,7 @@ Partial Public Class MdeKommLagerFuellen
                 End If
 
                 .Item("GesamtBestandLager") = details
-                .Item("GesamtBestandBasis") = _artHelper.GetMengeBasis(ConversionHelper.ToDecimal(.Item("GesamtBestandLager")), ArtikelMengenart.Lagereinheit)
+                .Item("GesamtBestandBasis") = _artHelper.GetMengeBasis(ConversionHelper.ToDecimal(.Item("GesamtBestandLager")), Renlarex.OfficeLine.Engine.ArtikelMengenart.Lagereinheit)
 
                 .Item("UmrechnungsFaktorLME") = _artHelper.UmrechnungsfaktorLME
                 .Item("Basismengeneinheit") = _artHelper.Basismengeneinheit

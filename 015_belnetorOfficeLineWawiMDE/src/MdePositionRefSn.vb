@@ -423,7 +423,7 @@ Public Class MdePositionRefSn
       bRet = True
       On Error GoTo ErrorHandler
 
-      If OverFieldSize(_man, tableName, "MdeFehler", ConversionHelper.ToString(Fehler), newVal, True) Then
+      If OverFieldSize(_man, tableName, "MdeFehler", Renlarex.Core.Tools.ConversionHelper.ToString(Fehler), newVal, True) Then
       Else
          Return bRet
       End If

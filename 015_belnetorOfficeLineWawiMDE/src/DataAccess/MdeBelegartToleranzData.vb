@@ -44,7 +44,7 @@ Public Class MdeBelegartToleranzData
     ' AbweichenderModus is cast to MdeToleranzModus without a range check.
     Dim item As New MdeBelegartToleranzItem(reader.GetInt32("ID"), reader.GetString("Kennzeichen"), reader.GetInt16("Mandant"), reader.GetString("KtoGruppe"), reader.GetString("Kto"), reader.GetString("Artikelgruppe"), reader.GetString("Artikelnummer"),
                                             reader.GetInt32("AuspraegungId"), reader.GetString("Mengeneinheit"),
-                                            reader.GetNullableDecimal("UnterlieferungProzent"), reader.GetNullableDecimal("UeberlieferungProzent"), reader.GetBoolean("Aktiv"), DirectCast(reader.GetInt16("AbweichenderModus"), MdeEnum.MdeToleranzModus), reader.GetString("Kommentar"))
+                                            reader.GetNullableDecimal("UnterlieferungProzent"), reader.GetNullableDecimal("UeberlieferungProzent"), reader.GetBoolean("Aktiv"), CType(reader.GetInt16("AbweichenderModus"), MdeEnum.MdeToleranzModus), reader.GetString("Kommentar"))
     Return item
   End Function
 

@@ -77,6 +77,9 @@ namespace Renlarex.OfficeLine.Data
         }
 
         public string DatabaseFile { get; }
+        /// <summary>Where the device's data come from (015 reads the database name): the company file's name.</summary>
+        public DeviceSourceConfiguration SourceConfiguration => new DeviceSourceConfiguration { DatabaseName = System.IO.Path.GetFileNameWithoutExtension(DatabaseFile ?? string.Empty) };
+        public class DeviceSourceConfiguration { public string DatabaseName { get; set; } }
         public string UserName { get; }
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
@@ -420,6 +423,8 @@ namespace Renlarex.OfficeLine.Data
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 
         public int RowCount(string table, string where) => RowCount("*", table, where);
+        /// <summary>All rows of the table (015 counts its colours).</summary>
+        public int RowCount(string table) => RowCount("*", table, string.Empty);
         public int RowCount(string field, string table, string where)
         {
             var sb = new StringBuilder("SELECT COUNT(").Append(string.IsNullOrWhiteSpace(field) ? "*" : field).Append(") FROM ").Append(table);

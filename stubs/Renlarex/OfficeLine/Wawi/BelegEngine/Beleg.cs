@@ -607,7 +607,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public void SetAbweichendesRechnungsKonto(string konto, bool refresh) => VKRechnungsempfaenger = konto;
 
         /// <summary>Number of positions whose tax code changed; the stand-in keeps the tax codes.</summary>
-        public int RefreshMehrwertsteuer(bool mitPositionen) => 0;
+        public int RefreshMehrwertsteuer(bool mitPositionen = true) => 0;
 
         public bool GetRCPosUeberUnterschreitung(bool pruefen, ref string warnung, ref string fehler) => false;
 

@@ -275,7 +275,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         }
 
         /// <summary>Base quantity from Menge.</summary>
-        public void RefreshBasismenge(bool runden, int modus = 0) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
+        public void RefreshBasismenge(bool runden = true, int modus = 0) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
 
         /// <summary>Menge from the base quantity.</summary>
         public void RefreshMenge(bool runden, int modus = 0) => Menge = Math.Round(MengeBasis / Faktor(), MengeHandelNks);

@@ -63,7 +63,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public DataServiceLagerplatzbuchungTransfer DataServiceLagerplatzbuchungTransfer { get; set; } = new DataServiceLagerplatzbuchungTransfer();
         public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
         public ParameterBag GarritixProperties { get; } = new ParameterBag();
-        public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
+        public ApplicationStateInfo Errors { get; set; } = new ApplicationStateInfo();
         public Renlarex.OfficeLine.Wawi.Basic.Message Message { get; set; }
 
         /// <summary>
