@@ -2422,6 +2422,28 @@ Partial Public Class MdeBelegPosition
     End Property
 
     ''' <summary>
+    ''' Stores the quantity kind with its unit, factor and decimals (the unit data as ConvertBasisMenge uses them).
+    ''' </summary>
+    Private Sub SetMengeArt(ByVal mengenArt As ArtikelMengenart)
+        _mengeArt = CShort(mengenArt)
+        If Not _mengenumrechnungInited Then InitMengenumrechnungen()
+        Select Case mengenArt
+            Case ArtikelMengenart.ArtikelMengenartBasis
+                _mengeneinheit = _mengeBasisEinheit : _umrechnungsfaktor = 1D : _dezimalstellen = _dezimalstellenBasis
+            Case ArtikelMengenart.ArtikelMengenartLager
+                _mengeneinheit = _mengeLagerEinheit : _umrechnungsfaktor = _umrechnungsfaktorLME : _dezimalstellen = _dezimalstellenLager
+            Case ArtikelMengenart.ArtikelMengenartVerkauf
+                If MdeBelegarten.MdeBelegartIstEK(_man, Parent.MdeBelegKennzeichen) Then
+                    _mengeneinheit = _mengeEKEinheit : _umrechnungsfaktor = _umrechnungsfaktorEK : _dezimalstellen = _dezimalstellenEK
+                Else
+                    _mengeneinheit = _mengeVKEinheit : _umrechnungsfaktor = _umrechnungsfaktorVK : _dezimalstellen = _dezimalstellenVK
+                End If
+            Case ArtikelMengenart.ArtikelMengenartVerpackungVK
+                _mengeneinheit = _mengeVPEinheit : _umrechnungsfaktor = _umrechnungsfaktorVK * _umrechnungsfaktorVPVK : _dezimalstellen = _dezimalstellenVK
+        End Select
+    End Sub
+
+    ''' <summary>
     ''' Mengen in Basiseinheit umrechnen
     ''' </summary>
     ''' <param name="MengeBasis"></param>

@@ -264,8 +264,8 @@ Partial Public Class MdeBuildAbfBelege
                         For Each mdePosStueck As MdeBelegPosition In mdePos.Stueckliste
                             ' MDE-Referenz suchen.  ' Handelsstückliste haben keine Referenzen.
                             For Each refStueck As MdePositionReferenz In mdePosStueck.MdePosReferenzen.Where(
-                                Function(r As MdePositionReferenz) r.RefBelegPosAbfHandle = mdePosRef.RefBelegPosAbfHandle And
-                                                r.RefstuecklistenAbfHandle = mdePosRef.RefstuecklistenAbfHandle
+                                Function(r As MdePositionReferenz) r.ReferenzBelPosId = mdePosRef.ReferenzBelPosId And
+                                                r.ReferenzBelPosStId = mdePosRef.ReferenzBelPosStId
                             ).ToList
 
                                 If mdePosRefStueck IsNot Nothing Then
