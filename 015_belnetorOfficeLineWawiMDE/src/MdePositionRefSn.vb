@@ -248,7 +248,7 @@ Public Class MdePositionRefSn
         ' A key of zero or less counts as unassigned, and a new one is drawn from the counter for
         ' this table. If the command below throws, the drawn key stays on the object and a retry
         ' reuses it.
-        If _mdeBelPosSnId <= 0 Then mdeBelPosSnId = BasicFunctions.GetBelnetorTan(_man, "abaMdeBelegePositionenReferenzSn", 1)
+        If _mdeBelPosSnId <= 0 Then mdeBelPosSnId = Integration.BasicFunctions.GetBelnetorTan(_man, "abaMdeBelegePositionenReferenzSn", 1)
 
         ' The change number is taken over only in archive mode. Other modes keep the current one.
         If (lSaveMode = MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_ARCHIVE) Then Me.AenderungsNummer = aenderungsNummer
@@ -278,7 +278,7 @@ Public Class MdePositionRefSn
          Errors.Clear()
          _dirty = False
       Catch ex As Exception
-         Tools.LogError(ex, Errors)
+         Integration.Tools.LogError(ex, Errors)
       End Try
    End Sub
 
@@ -373,7 +373,7 @@ Public Class MdePositionRefSn
         Catch ex As Exception
             ' On an exception the copy stops part way. The error is logged into this object's
             ' Errors and not rethrown.
-            Tools.LogError(ex, Errors)
+            Integration.Tools.LogError(ex, Errors)
         End Try
     End Sub
 
@@ -403,7 +403,7 @@ Public Class MdePositionRefSn
                 Return bRet
             End If
         Catch ex As Exception
-            Tools.LogError(ex, Errors)
+            Integration.Tools.LogError(ex, Errors)
         End Try
         Return False
     End Function
@@ -423,7 +423,7 @@ Public Class MdePositionRefSn
       bRet = True
       On Error GoTo ErrorHandler
 
-      If OverFieldSize(_man, tableName, "MdeFehler", ConversionHelper.ToString(Fehler), newVal, True) Then
+      If OverFieldSize(_man, tableName, "MdeFehler", Renlarex.Core.Tools.ConversionHelper.ToString(Fehler), newVal, True) Then
       Else
          Return bRet
       End If

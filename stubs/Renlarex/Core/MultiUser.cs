@@ -23,6 +23,9 @@ namespace Renlarex.Core.MultiUser
         /// <summary>Exclusive; a second holder fails at once.</summary>
         ExclusiveWithoutWait = 6,
         WriteExclusive = Exclusive,
+        // names of the MDE release (015): the document lock that fails at once, the lock of a log job being archived
+        ExclusiveNoWait = ExclusiveWithoutWait,
+        LOCK_MODE_ARCHIVE = Exclusive,
         // the name the batch XML jobs (051) use
         Standard = Lock
     }
