@@ -32,4 +32,6 @@ Public Enum TrackingEventType As Int16
     MdeInventurZaehllistePalette = Inventur
     ' the name the pallet import (125) gives it
     ImportPalette = Import
+    ' the name the document import (121) gives the MDE documents it creates
+    MobileBeleg = Mde
 End Enum

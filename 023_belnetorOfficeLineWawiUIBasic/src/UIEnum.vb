@@ -19,6 +19,10 @@ Public Class UIEnum
         Absatzplanung = SECURITY_APP_UI_ABSATZ
         ' the name 125 gives the pallet import
         IC_FIBU_WARENWIRTSCHAFT_WAWI_GUI_DLS_11_UI_PALETTEN = SECURITY_APP_UI_PALETTEN
+        ' the names 121 gives the document import (licence, its import definitions, the definition read back on release)
+        UI_BELEGE = SECURITY_APP_UI_BELEGE
+        ERFASSUNG = SECURITY_APP_UI_BELEGE
+        UIKassenbuch = SECURITY_APP_UI_BELEGE
 
         SECURITY_APP_UI_CUSTOM = 99
     End Enum

@@ -30,6 +30,10 @@ Public Class UiGarritixHelper
         Bankverbindungen_Angelegt = belnetorUiAdressenBankverbindungSaved
         ' the name 125 gives its storage-place lookup
         UiPalettenGarritixListUsualImport = belnetorUiPalettenenLookupLagerplatz
+        ' the names 121 gives its value lookup and the lists before/after copying the document properties
+        KundenBenutzerdefinierteHauptfelder = belnetorUiBelegeImportValue
+        BelegImport1 = belnetorUiBelegeBeforeImportBelegProperties
+        BelegImport2 = belnetorUiBelegeAfterImportBelegProperties
     End Enum
 
     ''' <summary>

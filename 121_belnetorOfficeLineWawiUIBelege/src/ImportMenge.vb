@@ -36,7 +36,7 @@ Public Class ImportMenge
                 If lagerPos.PlatzHandle = 0 Then
                     lagerPos.Kurzbezeichnung = "*"
                 Else
-                    lagerPos.Kurzbezeichnung = LagerHelper.GetLagerkennung(man, lagerPos.PlatzHandle)
+                    lagerPos.Kurzbezeichnung = Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, lagerPos.PlatzHandle)
                 End If
             End If
 

@@ -50,4 +50,9 @@ Public Class UiBelegeMapping
         Return posEntities
     End Function
 
+    ''' <summary>The import column names GetImportSpalten1 gathers for the entities.</summary>
+    Friend Function GetImportSpalten2(ByVal uiEntityNames As String) As IList(Of String)
+        Return GetImportSpalten1(uiEntityNames).Select(Function(p) p.ImportSpalte).ToList()
+    End Function
+
 End Class

@@ -8,7 +8,7 @@ Namespace My.Resources
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
      Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),
      Global.Microsoft.VisualBasic.HideModuleNameAttribute()>
-    Friend Module Resources
+    Public Module Resources
 
         Private resourceMan As Global.System.Resources.ResourceManager
 
@@ -33,7 +33,7 @@ Namespace My.Resources
         End Property
 
         ''' <summary>Looks up a localized string similar to Die Lizenzprüfung für {0} ist fehlgeschlagen..</summary>
-        Friend ReadOnly Property errCheckLicenseFailed() As String
+        Public ReadOnly Property errCheckLicenseFailed() As String
             Get
                 Return ResourceManager.GetString("errCheckLicenseFailed", resourceCulture)
             End Get

@@ -502,6 +502,38 @@ Namespace BusinessLogic
             Return CreateMdePosRefBase(rsUi, artHelper, mdePos, lagerPos, palettePos, 0L, 0S, 0, 0)
         End Function
 
+        ''' <summary>
+        ''' Adds the position of the staging row to the MDE document: the article (LookupArtikelnummer), its master data
+        ''' (GetArtikelHelper) and the quantity reference (CreateMdePosRef); for a shipping unit of the row
+        ''' (LookupVersandeinheit) with pallets the reference names the pallet position (GetPalettePos) or the unit.
+        ''' Nothing when no article is found or the position cannot be made.
+        ''' </summary>
+        Private Function ImportPosition(ByVal mdeBeleg As MdeBeleg, ByVal rsUi As IGenericRecordset) As MdeBelegPosition
+            Dim artikelnummer As String = String.Empty
+            Dim auspraegungId As Integer = 0
+            If Not LookupArtikelnummer(rsUi, artikelnummer, auspraegungId) Then Return Nothing
+
+            Dim mdePos As MdeBelegPosition = mdeBeleg.addPosition()
+            If mdePos Is Nothing OrElse Not mdePos.InitArtikel(artikelnummer, auspraegungId, True) Then Return Nothing
+            Dim artHelper As ArtikelHelperOL = GetArtikelHelper(artikelnummer, auspraegungId, mdeBeleg.Empfaenger, _erfassungsart)
+
+            Dim versandeinheit As Long = 0
+            Dim belegjahr As Short = 0
+            If _mitPaletten AndAlso LookupVersandeinheit(rsUi, versandeinheit, belegjahr) AndAlso versandeinheit > 0 Then
+                Dim lagerPos As LagerPositionWithArtikel = ImportMengen(rsUi).ToLagerpos(Mandant, artHelper, mdePos.LagerplatzID, mdePos.MengeArt)
+                Dim lagerPosImportiert As LagerPositionWithArtikel = Nothing
+                Dim palettePos As IPalettePosition = GetPalettePos(rsUi, versandeinheit, belegjahr, lagerPos, artikelnummer, auspraegungId, lagerPosImportiert)
+                If palettePos IsNot Nothing Then
+                    CreateMdePosRef(rsUi, artHelper, mdePos, lagerPosImportiert, palettePos)
+                Else
+                    CreateMdePosRef(rsUi, artHelper, mdePos, Nothing, versandeinheit, belegjahr, 0, 0)
+                End If
+            Else
+                CreateMdePosRef(rsUi, artHelper, mdePos, Nothing)
+            End If
+            Return mdePos
+        End Function
+
     End Class
 
 End Namespace

@@ -24,6 +24,9 @@ Namespace BusinessLogic
 
 #Region "Destruktor und DisposeMethoden"
 
+        Private _disposedValue As Boolean
+        Private _lagerFunctions As LagerFunctions
+
         ''' <summary>
         ''' Die Ressourcen freigeben.
         ''' </summary>
@@ -313,8 +316,8 @@ Namespace BusinessLogic
                         spalte = CType(_mapping.Item(fieldName), UiBelegeMappingItem).Optionen
                     Catch ex As Exception 'Nummer on the Map!!
                     End Try
-                    If spalte = NameOf(MdeBeleg.EmpfaengerExtern) OrElse
-                        spalte = NameOf(MdeBeleg.EmpfaengerBenutzerdefiniert) OrElse
+                    If spalte = "EmpfaengerExtern" OrElse
+                        spalte = "EmpfaengerBenutzerdefiniert" OrElse
                         spalte = NameOf(MdeBeleg.Referenznummer) OrElse
                         spalte = "ILNNummer" Then
                         'nichts zu tun 
@@ -369,8 +372,8 @@ Namespace BusinessLogic
                             'nichts zu tun
                             Return True
                         Case "ArtikelnummerExtern",
-                             NameOf(MdeBelegPosition.ArtikelVarianteExtern),
-                             NameOf(MdeBelegPosition.EmpfaengerBenutzerdefiniert),
+                             "ArtikelVarianteExtern",
+                             "EmpfaengerBenutzerdefiniert",
                              "Mengeart"
                             'nichts zu tun
                             Return True
@@ -382,12 +385,12 @@ Namespace BusinessLogic
                         Case NameOf(MdeBelegPosition.Versandeinheit)
                             'nichts zu tun
                             Return True
-                        Case NameOf(MdeBelegPosition.VaterVersandeinheit)
+                        Case "VaterVersandeinheit"
                             'nichts zu tun
                             Return True
-                        Case NameOf(MdeBelegPosition.VorgangsPosition)
+                        Case "VorgangsPosition"
                             Throw New NotImplementedException(String.Format(My.Resources.Resources.errNoMappingImplementedImportspalteX0, fieldName))
-                        Case NameOf(MdeBelegPosition.AnzahlGanzePaletten)
+                        Case "AnzahlGanzePaletten"
                             Throw New NotImplementedException(String.Format(My.Resources.Resources.errNoMappingImplementedImportspalteX0, fieldName))
                         Case Else
                             Throw New NotImplementedException(String.Format(My.Resources.Resources.errNoMappingImplementedImportspalteX0, fieldName))

@@ -564,7 +564,7 @@ Namespace DataAccess
                         ' instead of calling GetLagerkennung.
                         If palPos.PlatzHandle = 0 _
                             Then palPos.Kurzbezeichnung = "*" _
-                            Else palPos.Kurzbezeichnung = LagerHelper.GetLagerkennung(man, palPos.PlatzHandle)
+                            Else palPos.Kurzbezeichnung = Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, palPos.PlatzHandle)
 
                     End If
                 End Using

@@ -77,12 +77,18 @@ namespace Renlarex.Core.MultiUser
             _database = database;
             ConnectionId = connectionId;
             UserName = userName;
-            Parameters = new Dictionary<string, object>();
+            Parameters = new MultiUserParameters();
         }
 
         public int ConnectionId { get; }
         public string UserName { get; }
-        public Dictionary<string, object> Parameters { get; }
+        public MultiUserParameters Parameters { get; }
+
+        /// <summary>The parameters of the service; ServerName is the machine the service runs on (015, 121).</summary>
+        public class MultiUserParameters : Dictionary<string, object>
+        {
+            public string ServerName => Environment.MachineName;
+        }
 
         public Semaphore AquireSemaphore(string name, SemaphoreLockMode mode) => AquireSemaphore(name, string.Empty, mode);
 

@@ -56,6 +56,9 @@ namespace Renlarex.Core.Tools
         public short GetPpsTeilfertigmeldungKostenberechnungsArt(short defaultValue) => Get(IdPpsTeilfertigmeldungKostenberechnungsArt, defaultValue);
         public short GetPpsRueckmeldungenRuestzeiten(short defaultValue) => Get(IdPpsRueckmeldungenRuestzeiten, defaultValue);
         public short BelegerfassungAltNeu { get => Get(IdBelegerfassungAltNeu, 0); set => _set[IdBelegerfassungAltNeu] = value; }
+        // separator of order numbers (121: 1 "/", 2 " ", 3 none, else "-"); a stand-in id of ours
+        public const int IdAuftragsbearbeitungTrennzeichen = 59024;
+        public short AuftragsbearbeitungTrennzeichen { get => Get(IdAuftragsbearbeitungTrennzeichen, 0); set => _set[IdAuftragsbearbeitungTrennzeichen] = value; }
 
         /// <summary>Hand-over of invoices to accounting (property 1010).</summary>
         public short SchnittstelleRechnungswesenRechnungsuebergabe => _manager.GetShortValue(1010);

@@ -49,6 +49,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eingangslieferungen = Einkauf,
         Delivery = Verkauf,
         Receipt = Einkauf,
+        // name of the document import (121, as AwsArt): a purchase delivery
+        Einkaufslieferung = Einkauf,
         VKUeberlieferung = 4010,
         // additional costs (108): names of the purchase/sales capture and invoicing, none
         SA_Einkauf = Einkauf,

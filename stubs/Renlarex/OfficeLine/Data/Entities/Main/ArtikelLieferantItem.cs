@@ -25,6 +25,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string Bezeichnung1Value => Bezeichnung1 ?? string.Empty;
         public string Bezeichnung2Value => Bezeichnung2 ?? string.Empty;
         public decimal UmrechnungsfaktorEKValue => UmrechnungsfaktorEK ?? 0m;
+        public string EinkaufsmengeneinheitValue => Einkaufsmengeneinheit ?? string.Empty;
+        public decimal UmrechnungsfaktorVPEKValue => UmrechnungsfaktorVPEK ?? 0m;
         public short DezimalstellenEKValue => DezimalstellenEK ?? 0;
         public short PreiseinheitEKValue => PreiseinheitEK ?? 0;
             // members the availability check (101) reads
