@@ -7,6 +7,7 @@ using belnetor.Shared;
 using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
+using RenlarexHost;
 using Xunit;
 
 namespace RenrozoPaletten.Tests
@@ -106,6 +107,46 @@ namespace RenrozoPaletten.Tests
             PaletteDataInventur.ArchiveIVPaletten(conn, trans, 1, 5);
             Assert.Empty(PaletteDataInventur.Get(conn, trans, 1, 5, 1));
             Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargenHistorie where ZaehllisteID = 5 and Position = 1 and Charge = 'C1'", null));
+        }
+
+        // RNZ-36: the count list 5 (method 1, pallets synchronised) takes pallet 340123450000001014; saved, and on take-over
+        // its pallets move to the history tables. A count list that does not exist is refused with the resource text.
+        [Fact]
+        public void PalettenManagerInventur_PaletteZaehlenUndUebernehmen()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-inventur-seed.sql") });
+            var man = PalDatabase.Open(file);
+            var ex = Assert.Throws<OfficeLineException>(() => new PalettenManagerInventur(man, "sa", new System.DateTime(2026, 12, 18), 2026, 9, null, null, null, null));
+            Assert.Equal("Inventur der Zählliste 9 im Jahr 2026 ist nicht initialisiert.", ex.Message);
+
+            var inventur = new PalettenManagerInventur(man, "sa", new System.DateTime(2026, 12, 18), 2026, 5, null, null, null, null);
+            var pal = new PaletteData().Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), 1, 340123450000001014, 2026);
+            inventur.GetPaletten(inventur.GetIVBeleg(5)).Add(pal);
+            inventur.SaveState();
+            Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargen where ZaehllisteID = 5 and Charge = 'C1'", null));
+            inventur.InventurUebernahme();
+            Assert.Equal(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaIVPaletten where ZaehllisteID = 5", null));
+            Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargenHistorie where ZaehllisteID = 5 and Charge = 'C1'", null));
+        }
+
+        // RNZ-37: delivery note 7001 carries pallet 340123450000001014 (one EURO, automatic) and 2 EURO returned: both are
+        // saved with the document and booked as rental movements of LT-EURO for D10000 (+1, -2); the lending job itself
+        // is not made (licence of load carriers, app 66, refused), so the document keeps job 0.
+        [Fact]
+        public void LadungstraegerManager_AutomatischUndRueckgabeGebucht()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-ladungstraeger-seed.sql") });
+            Assert.Equal(0, PalDatabase.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.Paletten.dll" }, "invoke",
+                "belnetor.Sage100.Wawi.RENROZO.Paletten.LadungstraegerManager.GetFromBeleg", "VK:7001", "--then", "$1.AddLadungstraeger", "EURO", "Ladungstraeger", "Ruecklieferung", "2", "--then", "$1.Execute"));
+
+            var dev = PalDatabase.Open(file).MainDevice;
+            Assert.Equal(1, dev.ExecuteScalar<int>("select Anzahl from abaVKLadungstraeger where BelId = 7001 and Verursacher = 0", null));
+            Assert.Equal(2, dev.ExecuteScalar<int>("select Anzahl from abaVKLadungstraeger where BelId = 7001 and Verursacher = 2", null));
+            Assert.Equal(-1m, dev.ExecuteScalar<decimal>("select Bestand from abaVerleihbestaende where Empfaenger = 'D10000' and Artikelnummer = 'LT-EURO'", null));
+            Assert.Equal(0, dev.ExecuteScalar<int>("select count(*) from abaVerleihbuchungenJobs", null));
+            Assert.Equal(0, dev.ExecuteScalar<int>("select USER_LadungstraegerJobID from ELBELORVKBelege where BelID = 7001", null));
         }
 
         // RNZ-37: the automatic load carriers of a document add up over its pallets; a delivered carrier entered again
