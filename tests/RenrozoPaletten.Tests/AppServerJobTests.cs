@@ -17,7 +17,7 @@ namespace RenrozoPaletten.Tests
         private const string Host = "belnetor.Sage100.Wawi.RENROZO.Etikettierung.Host";
 
         // RNZ-30: the scanner at work place AP07 sends "AP07START" on the serial port: the server answers
-        // "AP07START_WAIT" at once, creates a shipping unit of 24 K-100 for order 5001 started there, and answers "AP07START_OK".
+        // "AP07START_WAIT" at once, creates a shipping unit of 24 K-100 for order 5001 started there, prints it, and answers "AP07START_OK".
         [Fact]
         public async Task ScannerAnPort_ErzeugtVersandeinheitUndAntwortet()
         {
@@ -69,6 +69,8 @@ namespace RenrozoPaletten.Tests
                 var dev = man.MainDevice;
                 Assert.Equal(1, dev.ExecuteScalar<int>("select count(*) from abaPaletten where ProdAuftragNr = 5001 and MaschinenNr = 'AP07'", null));
                 Assert.Equal(24m, dev.ExecuteScalar<decimal>("select pp.MengeBasis from abaPalettenPos pp join abaPaletten p on p.Versandeinheit = pp.Versandeinheit where p.ProdAuftragNr = 5001 and p.MaschinenNr = 'AP07'", null));
+                // its print job holds the unit's batch (print batch rows with job and id)
+                Assert.Equal(24m, dev.ExecuteScalar<decimal>("select c.Menge from abaDruckPalettenPosChargen c join abaPaletten p on p.Versandeinheit = c.Versandeinheit where p.ProdAuftragNr = 5001 and p.MaschinenNr = 'AP07' and c.DruckJobId > 0", null));
             }
         }
 

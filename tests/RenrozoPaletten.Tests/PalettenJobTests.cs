@@ -171,6 +171,25 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(2, container.GetAll().Count());
         }
 
+        // RNZ-38: a withdrawal feedback (type 2) of 10 K-100 for order 5001 is served from the order's reservation on pallet
+        // 340123450000001014 (batch C1, bin 1, FIFO): the feedback's bin line carries the batch, and Execute takes the 10
+        // off the pallet (40 -> 30) with a tracking event of the order.
+        [Fact]
+        public void PalReservierung_RueckmeldungAusReservierterPalette()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-reservierung-seed.sql") });
+            const string P = "belnetor.Sage100.Wawi.RENROZO.Paletten";
+            Assert.Equal(0, PalDatabase.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Integration.Pps.dll", P + ".dll" }, "invoke",
+                "belnetor.Sage100.Integration.Pps.RueckmeldungProvider.CreateRueckmeldung", "5001", "2", "=belnetor.Shared.Data.ArtikelData.Get(1,K-100)", "{AuspraegungID=0}", "{MengeBasis=10;LagerPlatzId=1}",
+                "--then", P + ".PalettenManager.new", "{}", "--then", P + ".Pps.PpsRmData.GetConfig", "--then", P + ".Pps.PpsRmManager.new", "$3", "$2",
+                "--then", "$4.Prepare", "$1", "--then", "$4.Execute"));
+
+            var dev = PalDatabase.Open(file).MainDevice;
+            Assert.Equal(30m, dev.ExecuteScalar<decimal>("select Menge from abaPalettenPosChargen where Versandeinheit = 340123450000001014 and Charge = 'C1'", null));
+            Assert.Equal(10m, dev.ExecuteScalar<decimal>("select c.Menge from abaTrackingPalettenPosChargen c join abaTrackingEvent e on e.TrackingID = c.TrackingID where e.EventHauptId = 5001 and e.LagerWirkung = -1", null));
+        }
+
         // Rules the bookings rest on: merging copies of a pallet adds up quantities by position; collections merge or
         // replace by key and extract; a pallet taken into a father is his child until removed.
         [Fact]

@@ -20,9 +20,13 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             Add(item);
         }
 
-        public bool Contains(string key) => key != null && _keys.TryGetValue(key, out var item) && Contains(item);
+        public bool Contains(string key) => ByKey(key) != null;
 
-        public LagerPosition this[string key] => Contains(key) ? _keys[key] : throw new ArgumentException("No stock position with key " + key);
+        public LagerPosition this[string key] => ByKey(key) ?? throw new ArgumentException("No stock position with key " + key);
+
+        /// <summary>The line added under the key, else (a line added without key) the line whose Kurzbezeichnung is the key (095 PpsRmManager).</summary>
+        private LagerPosition ByKey(string key) => key == null ? null
+            : _keys.TryGetValue(key, out var item) && Contains(item) ? item : Find(l => string.Equals(l.Kurzbezeichnung, key, StringComparison.OrdinalIgnoreCase));
 
         public void Remove(string key)
         {
