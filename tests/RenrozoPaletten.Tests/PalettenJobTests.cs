@@ -130,6 +130,27 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargenHistorie where ZaehllisteID = 5 and Charge = 'C1'", null));
         }
 
+        // RNZ-36: pallet 340123450000001014 moved from bin 1 to bin 2 books a correction transfer (IU) of its 40 K-100 in a
+        // stock job with the pallet texts of the resources, keeps the pallet beside the posting and stands it on bin 2.
+        [Fact]
+        public void PalettenManager_UmbuchungPalette()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-lager-seed.sql") });
+            var man = PalDatabase.Open(file);
+            var pm = new PalettenManager(man, new BehaviorConfig());
+            pm.PrepareUmbuchungPalette(pm.GetPaletteStamm(340123450000001014, 2026), 2);
+            pm.ExecuteKorrekturLagerbuchungen();
+            pm.Execute();
+
+            var dev = man.MainDevice;
+            Assert.Equal("Korrekturumbuchung Palette", dev.ExecuteScalar<string>("select Referenz from ELBELORLagerplatzbuchungen where Bewegungsart = 'IU' and HerkunftsLPKennung = 1 and ZielLPKennung = 2 and MengeBasis = 40", null));
+            Assert.Equal("Palettenbuchung", dev.ExecuteScalar<string>("select Standardtext from ELBELORLagerplatzbuchungenJobs", null));
+            Assert.Equal(40m, dev.ExecuteScalar<decimal>("select Bestand from ELBELORLagerplatzbestaende where PlatzID = 2 and Artikelnummer = 'K-100'", null));
+            Assert.Equal(2, dev.ExecuteScalar<int>("select LagerplatzID from abaPaletten where Versandeinheit = 340123450000001014", null));
+            Assert.Equal(40m, dev.ExecuteScalar<decimal>("select Menge from abaLagerPalettenPosChargen where Versandeinheit = 340123450000001014 and Charge = 'C1'", null));
+        }
+
         // RNZ-37: delivery note 7001 carries pallet 340123450000001014 (one EURO, automatic) and 2 EURO returned: both are
         // saved with the document and booked as rental movements of LT-EURO for D10000 (+1, -2); the lending job itself
         // is not made (licence of load carriers, app 66, refused), so the document keeps job 0.
