@@ -7,6 +7,7 @@ using belnetor.Shared;
 using belnetor.Shared.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
+using RenlarexHost;
 using Xunit;
 
 namespace RenrozoPaletten.Tests
@@ -108,6 +109,67 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargenHistorie where ZaehllisteID = 5 and Position = 1 and Charge = 'C1'", null));
         }
 
+        // RNZ-36: the count list 5 (method 1, pallets synchronised) takes pallet 340123450000001014; saved, and on take-over
+        // its pallets move to the history tables. A count list that does not exist is refused with the resource text.
+        [Fact]
+        public void PalettenManagerInventur_PaletteZaehlenUndUebernehmen()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-inventur-seed.sql") });
+            var man = PalDatabase.Open(file);
+            var ex = Assert.Throws<OfficeLineException>(() => new PalettenManagerInventur(man, "sa", new System.DateTime(2026, 12, 18), 2026, 9, null, null, null, null));
+            Assert.Equal("Inventur der Zählliste 9 im Jahr 2026 ist nicht initialisiert.", ex.Message);
+
+            var inventur = new PalettenManagerInventur(man, "sa", new System.DateTime(2026, 12, 18), 2026, 5, null, null, null, null);
+            var pal = new PaletteData().Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), 1, 340123450000001014, 2026);
+            inventur.GetPaletten(inventur.GetIVBeleg(5)).Add(pal);
+            inventur.SaveState();
+            Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargen where ZaehllisteID = 5 and Charge = 'C1'", null));
+            inventur.InventurUebernahme();
+            Assert.Equal(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaIVPaletten where ZaehllisteID = 5", null));
+            Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>("select Menge from abaIVPalettenPosChargenHistorie where ZaehllisteID = 5 and Charge = 'C1'", null));
+        }
+
+        // RNZ-36: pallet 340123450000001014 moved from bin 1 to bin 2 books a correction transfer (IU) of its 40 K-100 in a
+        // stock job with the pallet texts of the resources, keeps the pallet beside the posting and stands it on bin 2.
+        [Fact]
+        public void PalettenManager_UmbuchungPalette()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-lager-seed.sql") });
+            var man = PalDatabase.Open(file);
+            var pm = new PalettenManager(man, new BehaviorConfig());
+            pm.PrepareUmbuchungPalette(pm.GetPaletteStamm(340123450000001014, 2026), 2);
+            pm.ExecuteKorrekturLagerbuchungen();
+            pm.Execute();
+
+            var dev = man.MainDevice;
+            Assert.Equal("Korrekturumbuchung Palette", dev.ExecuteScalar<string>("select Referenz from ELBELORLagerplatzbuchungen where Bewegungsart = 'IU' and HerkunftsLPKennung = 1 and ZielLPKennung = 2 and MengeBasis = 40", null));
+            Assert.Equal("Palettenbuchung", dev.ExecuteScalar<string>("select Standardtext from ELBELORLagerplatzbuchungenJobs", null));
+            Assert.Equal(40m, dev.ExecuteScalar<decimal>("select Bestand from ELBELORLagerplatzbestaende where PlatzID = 2 and Artikelnummer = 'K-100'", null));
+            Assert.Equal(2, dev.ExecuteScalar<int>("select LagerplatzID from abaPaletten where Versandeinheit = 340123450000001014", null));
+            Assert.Equal(40m, dev.ExecuteScalar<decimal>("select Menge from abaLagerPalettenPosChargen where Versandeinheit = 340123450000001014 and Charge = 'C1'", null));
+        }
+
+        // RNZ-37: delivery note 7001 carries pallet 340123450000001014 (one EURO, automatic) and 2 EURO returned: both are
+        // saved with the document and booked as rental movements of LT-EURO for D10000 (+1, -2); the lending job itself
+        // is not made (licence of load carriers, app 66, refused), so the document keeps job 0.
+        [Fact]
+        public void LadungstraegerManager_AutomatischUndRueckgabeGebucht()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-ladungstraeger-seed.sql") });
+            Assert.Equal(0, PalDatabase.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.Paletten.dll" }, "invoke",
+                "belnetor.Sage100.Wawi.RENROZO.Paletten.LadungstraegerManager.GetFromBeleg", "VK:7001", "--then", "$1.AddLadungstraeger", "EURO", "Ladungstraeger", "Ruecklieferung", "2", "--then", "$1.Execute"));
+
+            var dev = PalDatabase.Open(file).MainDevice;
+            Assert.Equal(1, dev.ExecuteScalar<int>("select Anzahl from abaVKLadungstraeger where BelId = 7001 and Verursacher = 0", null));
+            Assert.Equal(2, dev.ExecuteScalar<int>("select Anzahl from abaVKLadungstraeger where BelId = 7001 and Verursacher = 2", null));
+            Assert.Equal(-1m, dev.ExecuteScalar<decimal>("select Bestand from abaVerleihbestaende where Empfaenger = 'D10000' and Artikelnummer = 'LT-EURO'", null));
+            Assert.Equal(0, dev.ExecuteScalar<int>("select count(*) from abaVerleihbuchungenJobs", null));
+            Assert.Equal(0, dev.ExecuteScalar<int>("select USER_LadungstraegerJobID from ELBELORVKBelege where BelID = 7001", null));
+        }
+
         // RNZ-37: the automatic load carriers of a document add up over its pallets; a delivered carrier entered again
         // replaces the earlier entry.
         [Fact]
@@ -128,6 +190,25 @@ namespace RenrozoPaletten.Tests
             container.LtLief.Merge(lt2);
             Assert.Equal(5, container.LtLief.Single().Anzahl);
             Assert.Equal(2, container.GetAll().Count());
+        }
+
+        // RNZ-38: a withdrawal feedback (type 2) of 10 K-100 for order 5001 is served from the order's reservation on pallet
+        // 340123450000001014 (batch C1, bin 1, FIFO): the feedback's bin line carries the batch, and Execute takes the 10
+        // off the pallet (40 -> 30) with a tracking event of the order.
+        [Fact]
+        public void PalReservierung_RueckmeldungAusReservierterPalette()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-reservierung-seed.sql") });
+            const string P = "belnetor.Sage100.Wawi.RENROZO.Paletten";
+            Assert.Equal(0, PalDatabase.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Integration.Pps.dll", P + ".dll" }, "invoke",
+                "belnetor.Sage100.Integration.Pps.RueckmeldungProvider.CreateRueckmeldung", "5001", "2", "=belnetor.Shared.Data.ArtikelData.Get(1,K-100)", "{AuspraegungID=0}", "{MengeBasis=10;LagerPlatzId=1}",
+                "--then", P + ".PalettenManager.new", "{}", "--then", P + ".Pps.PpsRmData.GetConfig", "--then", P + ".Pps.PpsRmManager.new", "$3", "$2",
+                "--then", "$4.Prepare", "$1", "--then", "$4.Execute"));
+
+            var dev = PalDatabase.Open(file).MainDevice;
+            Assert.Equal(30m, dev.ExecuteScalar<decimal>("select Menge from abaPalettenPosChargen where Versandeinheit = 340123450000001014 and Charge = 'C1'", null));
+            Assert.Equal(10m, dev.ExecuteScalar<decimal>("select c.Menge from abaTrackingPalettenPosChargen c join abaTrackingEvent e on e.TrackingID = c.TrackingID where e.EventHauptId = 5001 and e.LagerWirkung = -1", null));
         }
 
         // Rules the bookings rest on: merging copies of a pallet adds up quantities by position; collections merge or
