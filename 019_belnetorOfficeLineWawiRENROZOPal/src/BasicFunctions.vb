@@ -1158,7 +1158,7 @@ Public Class BasicFunctions
         Return RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(garritixListId)
     End Function
 
-    Public Function GetPalettenManager4AbfBeleg(man As Mandant, beleg As Beleg) As IPalettenManager Implements IBasicFunctions.GetPalettenManager
+    Public Function GetPalettenManager4AbfBeleg(man As Mandant, beleg As Beleg) As IPalettenManager Implements IBasicFunctions.GetPalettenManager4AbfBeleg
         Return GetPalettenManager(man, beleg)
     End Function
 

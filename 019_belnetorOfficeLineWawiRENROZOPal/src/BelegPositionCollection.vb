@@ -79,7 +79,7 @@ Public Class KomBelegPosition
         End Set
     End Property
 
-    Public Property Parent As KomBeleg Implements Integration.Paletten.IKomBelegPosition.Parent
+    Public Property Parent As KomBeleg
         Get
             Return _parent
         End Get

@@ -1,7 +1,9 @@
 Imports belnetor.OfficeLine.Integration
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.RENROZO.Basic
-Imports Renlarex.Core.Tools
+Imports ConversionHelper = Renlarex.Core.Tools.ConversionHelper
+Imports SqlStrings = Renlarex.Core.Tools.SqlStrings
+Imports DateTimeHelper = Renlarex.Core.Tools.DateTimeHelper
 Imports Renlarex.Core.Tools.ConversionHelper
 Imports Renlarex.Core.Tools.Info
 Imports Renlarex.OfficeLine.Data

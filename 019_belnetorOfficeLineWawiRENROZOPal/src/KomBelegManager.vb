@@ -97,14 +97,14 @@ Partial Public Class KomBelegManager
         End Set
     End Property
 
-    Public ReadOnly Property CurrentKomBeleg As KomBeleg Implements IKomBelegManager.CurrentKomBeleg
+    Public ReadOnly Property CurrentKomBeleg As KomBeleg
         Get
             Return _komBeleg
         End Get
     End Property
 
     ''' <summary>Die einzelnen Kommissionierbelege einer Kommissionierpalette.</summary>
-    Public ReadOnly Property KomBelege As KomBelegeCollection Implements IKomBelegManager.KomBelege
+    Public ReadOnly Property KomBelege As KomBelegeCollection
         Get
             If _komBelege Is Nothing Then _komBelege = New KomBelegeCollection
             Return _komBelege
@@ -848,7 +848,7 @@ Partial Public Class KomBelegManager
         End If
     End Sub
 
-    Private Sub _message_MessageBox(sender As Object, e As MessageBoxEventArgs)
+    Private Sub _message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         Select Case e.MessageNumber
             Case 42700             'Lagerbestand wäre negativ. Vorgang abbrechen ?
                 e.Result = MsgBoxResult.Yes

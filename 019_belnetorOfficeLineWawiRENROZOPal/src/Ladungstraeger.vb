@@ -414,7 +414,7 @@ Partial Public Class Ladungstraeger
 #Region " Methods "
 
 
-    Public Sub Clear()
+    Public Sub Clear() Implements ILadungstraeger.Clear
         Try
             _buchungId = 0
             ' Typ and Kennzeichen go through their setters so the collection key is refreshed.

@@ -177,7 +177,7 @@ Public Class LadungstraegerContainer
     ''' <summary>
     ''' Passing the object already bound is a no-op.
     ''' </summary>
-    Public Sub Init(ByVal beleg As Beleg)
+    Public Sub Init(ByVal beleg As Beleg) Implements ILadungstraegerContainer.Init
 
         If beleg Is Nothing Then
             Throw New ArgumentNullException("Beleg")
@@ -198,7 +198,7 @@ Public Class LadungstraegerContainer
     ''' The machine number is compared ignoring case, so "ab1" after "AB1" counts as the same
     ''' key and changes nothing.
     ''' </summary>
-    Public Sub Init(ByVal belid As Long, ByVal sessionId As Integer, ByVal machinenNr As String)
+    Public Sub Init(ByVal belid As Long, ByVal sessionId As Integer, ByVal machinenNr As String) Implements ILadungstraegerContainer.Init
 
         If Object.Equals(belid, Me._belId) AndAlso _
             Object.Equals(sessionId, Me._sessionId) AndAlso _
@@ -263,7 +263,7 @@ Public Class LadungstraegerContainer
     Public Function Load(ByVal man As Mandant, _
                          ByVal belId As Long, _
                          ByVal sessionID As Integer, _
-                         ByVal maschinenNr As String) As Boolean
+                         ByVal maschinenNr As String) As Boolean Implements ILadungstraegerContainer.Load
         Try
 
             Me.Init(belId, sessionID, maschinenNr)
@@ -297,7 +297,7 @@ Public Class LadungstraegerContainer
         End Try
     End Function
 
-    Public Function Save(ByVal man As Mandant, ByVal errors As ApplicationStateInfo) As Boolean
+    Public Function Save(ByVal man As Mandant, ByVal errors As ApplicationStateInfo) As Boolean Implements ILadungstraegerContainer.Save
 
         Try
 
@@ -483,7 +483,7 @@ Public Class LadungstraegerContainer
 
 #Region " Nicht implementierte Interfaces "
 
-    Public Sub SetStatusFromString(man As Mandant, status As String) Implements ILadungstraegerContainer.SetStatusFromString
+    Public Sub SetStatusFromString(man As Mandant, status As String)
         Throw New NotSupportedException("SetStatusFromString")
     End Sub
 

@@ -227,7 +227,7 @@ Partial Public Class Palette
   ''' CollectionKey keys this pallet in ChildPaletten (Remove, Contains), so it must not change
   ''' while the pallet is in a collection.
   ''' </summary>
-  Public Property CollectionKey As String
+  Public Property CollectionKey As String Implements Integration.Paletten.IPalette.CollectionKey
     Get
       'nach Balance:
       'Versandeinheit():BelegJahr setzen
@@ -795,7 +795,7 @@ Partial Public Class Palette
     End Get
   End Property
 
-  Public ReadOnly Property IstMischpalette As Boolean
+  Public ReadOnly Property IstMischpalette As Boolean Implements Integration.Paletten.IPalette.IstMischpalette
     Get
       Dim _anzPosMit As Integer = 0
       For Each _pos As Integration.Paletten.IPalettePosition In Me.Positionen
@@ -808,7 +808,7 @@ Partial Public Class Palette
   End Property
 
   Private _errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo
-  Public ReadOnly Property Errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo
+  Public ReadOnly Property Errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo Implements Integration.Paletten.IPalette.Errors
     Get
       If Me._errors Is Nothing Then Me._errors = New Renlarex.OfficeLine.Shared.ApplicationStateInfo
       Return Me._errors
@@ -824,7 +824,7 @@ Partial Public Class Palette
   End Property
 
   Private _userProperties As Renlarex.OfficeLine.Engine.UserDefinedFieldCollection
-  Public Property UserProperties As Renlarex.OfficeLine.Engine.UserDefinedFieldCollection
+  Public Property UserProperties As Renlarex.OfficeLine.Engine.UserDefinedFieldCollection Implements Integration.Paletten.IPalette.UserProperties
     Get
       ' The user fields of "abaPalette" are loaded from the client on first access.
       If Me._userProperties Is Nothing Then Me._userProperties = Me._man.UserDefinedFieldManager.GetUserDefinedFields("abaPalette")
@@ -835,7 +835,7 @@ Partial Public Class Palette
     End Set
   End Property
 
-  Public Property UserDefinedProperty(ByVal name As String) As Object
+  Public Property UserDefinedProperty(ByVal name As String) As Object Implements Integration.Paletten.IPalette.UserDefinedProperty
     Get
       Dim value As Object = DBNull.Value
       ' An unknown field name gives DBNull.Value on read and is ignored on write.
@@ -1795,7 +1795,7 @@ Partial Public Class Palette
     Me._istNettogewichtManuell = False
     Me._istTaragewichtManuell = False
   End Sub
-  Public Sub ResetLagen()
+  Public Sub ResetLagen() Implements Integration.Paletten.IPalette.ResetLagen
     Me._istAnzahlLagenManuell = False
     Me._istAnzahlIEKartonProLageManuell = False
   End Sub

@@ -78,7 +78,7 @@ Partial Public Class PalettePosition
     '''	Not allowed to be a null reference or empty string
     ''' Identifikation der Hierarchiestufe über VE und STID und nicht über Artikelnummer sowie Auspräkungs-ID
     '''</remarks>
-    Public Property CollectionKey() As String    ' {get;set;}
+    Public Property CollectionKey() As String Implements IPalettePosition.CollectionKey    ' {get;set;}
         Get
             If Not String.IsNullOrEmpty(_collectionKey) Then Return _collectionKey
             ' The key is built once and cached as soon as Versandeinheit is non-empty and StID
@@ -102,7 +102,7 @@ Partial Public Class PalettePosition
         Return String.Format("{0}:{1}:{2}", _versandeinheit, _belegJahr, _stID)
     End Function
 
-    Public Function ToLagerPosition() As LagerPosition
+    Public Function ToLagerPosition() As LagerPosition Implements IPalettePosition.ToLagerPosition
         Return PalettenConvertor.ToLagerPositionWithArtikelnummer(Me)
     End Function
 
@@ -133,7 +133,7 @@ Partial Public Class PalettePosition
         End Set
     End Property
 
-    Public Property Bezeichnung1() As String    ' {get;set;}
+    Public Property Bezeichnung1() As String Implements IPalettePosition.Bezeichnung1    ' {get;set;}
         Get
             Return _bezeichnung1
         End Get
@@ -142,7 +142,7 @@ Partial Public Class PalettePosition
         End Set
     End Property
 
-    Public Property Bezeichnung2() As String    ' {get;set;}
+    Public Property Bezeichnung2() As String Implements IPalettePosition.Bezeichnung2    ' {get;set;}
         Get
             Return _bezeichnung2
         End Get
@@ -151,7 +151,7 @@ Partial Public Class PalettePosition
         End Set
     End Property
 
-    Public Property GUID() As String    ' {get;set;}
+    Public Property GUID() As String Implements IPalettePosition.GUID    ' {get;set;}
         Get
             Return _guid
         End Get
@@ -207,7 +207,7 @@ Partial Public Class PalettePosition
         End Get
     End Property
 
-    Public ReadOnly Property Errors() As Renlarex.OfficeLine.Shared.ApplicationStateInfo
+    Public ReadOnly Property Errors() As Renlarex.OfficeLine.Shared.ApplicationStateInfo Implements IPalettePosition.Errors
         Get
             ' The constructor may receive Nothing. In that case a separate state object is
             ' created on first access.
@@ -342,7 +342,7 @@ Partial Public Class PalettePosition
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property ReferenzBelPosStID() As Integer    ' {get;set;}
+    Public Property ReferenzBelPosStID() As Integer Implements IPalettePosition.ReferenzBelPosStID    ' {get;set;}
         Get
             Return _referenzBelPosStID
         End Get
@@ -358,7 +358,7 @@ Partial Public Class PalettePosition
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property StuecklistenTyp() As Short    ' {get;set;}
+    Public Property StuecklistenTyp() As Short Implements IPalettePosition.StuecklistenTyp    ' {get;set;}
         Get
             Return _stuecklistenTyp
         End Get
@@ -401,7 +401,7 @@ Partial Public Class PalettePosition
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks>Legt fest, ob das Zielfeld anstelle der Basis- die EK-Einheit ist</remarks>
-    Public Property Mengeart() As Short    ' {get;set;}
+    Public Property Mengeart() As Short Implements IPalettePosition.Mengeart    ' {get;set;}
         Get
             Return _mengeart
         End Get
@@ -451,7 +451,7 @@ Partial Public Class PalettePosition
 
     End Property
 
-    Public ReadOnly Property Menge() As Decimal
+    Public ReadOnly Property Menge() As Decimal Implements IPalettePosition.Menge
         Get
             Return _menge
         End Get
@@ -580,7 +580,7 @@ Partial Public Class PalettePosition
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property MengeHandelseinheiten() As Decimal Implements IPalettePosition.MengeHandelseinheit
+    Public ReadOnly Property MengeHandelseinheiten() As Decimal Implements IPalettePosition.MengeHandelseinheiten
         Get
             Return _mengeHandelseinheiten
 
@@ -627,7 +627,7 @@ Partial Public Class PalettePosition
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property MengeVerbrauchereinheiten() As Decimal Implements IPalettePosition.MengeEinheit
+    Public ReadOnly Property MengeVerbrauchereinheiten() As Decimal
         Get
             Return _mengeVerbrauchereinheiten
 
@@ -680,7 +680,7 @@ Partial Public Class PalettePosition
         End Get
     End Property
 
-    Public ReadOnly Property Bruttogewicht() As Decimal
+    Public ReadOnly Property Bruttogewicht() As Decimal Implements IPalettePosition.Bruttogewicht
         Get
             ' Same rule as Nettogewicht: a parent sums its children on each read.
             If SubPositionen.Count > 0 Then
@@ -693,7 +693,7 @@ Partial Public Class PalettePosition
         End Get
     End Property
 
-    Public ReadOnly Property Taragewicht() As Decimal Implements IPalettePosition.Gewicht
+    Public ReadOnly Property Taragewicht() As Decimal
         Get
             ' Tare is gross minus net. This one value serves both as IPalettePosition.Gewicht
             ' and as Taragewicht.
@@ -702,7 +702,7 @@ Partial Public Class PalettePosition
     End Property
 
 
-    Public Property UserProperties() As UserDefinedFieldCollection    ' {get;set;}
+    Public Property UserProperties() As UserDefinedFieldCollection Implements IPalettePosition.UserProperties    ' {get;set;}
         Get
             ' Loaded on first access through the Mandant, so _man must not be Nothing.
             If _userProperties Is Nothing Then
@@ -721,7 +721,7 @@ Partial Public Class PalettePosition
     ''' <param name="name"></param>
     ''' <value></value>
     ''' <remarks></remarks>
-    Public Property UserDefinedProperty(ByVal name As String) As Object
+    Public Property UserDefinedProperty(ByVal name As String) As Object Implements IPalettePosition.UserDefinedProperty
         Get
             Dim rval As Object
             Dim fld As UserDefinedField = Nothing
@@ -761,7 +761,7 @@ Partial Public Class PalettePosition
         End Get
     End Property
 
-    Public Property Seriennummern() As SeriennummernEintragCollection    ' {get;set;}
+    Public Property Seriennummern() As SeriennummernEintragCollection Implements IPalettePosition.Seriennummern    ' {get;set;}
         Get
             If _serienNummer Is Nothing Then _serienNummer = New SeriennummernEintragCollection
             Return _serienNummer
@@ -789,7 +789,7 @@ Partial Public Class PalettePosition
         End Set
     End Property
 
-    Public ReadOnly Property Mengeneinheit() As String
+    Public ReadOnly Property Mengeneinheit() As String Implements IPalettePosition.Mengeneinheit
         Get
             Return _mengeneinheit
         End Get
@@ -839,7 +839,7 @@ Partial Public Class PalettePosition
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function Validate(Optional beleg As Beleg = Nothing, Optional belegPosition As BelegPosition = Nothing) As Boolean Implements IPalettePosition.Validate
+    Public Function Validate(Optional beleg As Beleg = Nothing, Optional belegPosition As BelegPosition = Nothing) As Boolean
         Dim bCanOK As Boolean = True    ' Flag der Klasse, nicht der Funktion!
         Try
             Dim chargenMenge As Decimal
@@ -1837,7 +1837,7 @@ Partial Public Class PalettePosition
     ''' </summary>
     ''' <param name="lagerPos"></param>
     ''' <remarks>Die Menge wird immer auf Basis eingetragen</remarks>
-    Public Sub SetMenge(ByVal lagerPos As LagerPosition, ByVal collis As Integration.ColliCollection)
+    Public Sub SetMenge(ByVal lagerPos As LagerPosition, ByVal collis As Integration.ColliCollection) Implements IPalettePosition.SetMenge
         ' A position with the user field USER_MengeKg is not reset. Its existing serial
         ' numbers, batch quantities and collis stay, and the entries below are added to them.
         If Not UserProperties.Contains("USER_MengeKg") Then
@@ -2375,7 +2375,7 @@ Partial Public Class PalettePosition
 
 #Region "IPalettePosition Interface Member"
 
-    Public Property AnzahlLagen As Integer Implements IPalettePosition.AnzahlLagen
+    Public Property AnzahlLagen As Integer
         Get
             Return _anzahlLagen
         End Get
@@ -2395,7 +2395,7 @@ Partial Public Class PalettePosition
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ToPalPosReferenceCollection(Optional sortPaletten As abaEnumPal.PalettenPosRefSortEnum =
-    abaEnumPal.PalettenPosRefSortEnum.None) As Integration.Paletten.PalettePosReferenceCollection Implements IPalettePosition.ToPalPosReferenceCollection
+    abaEnumPal.PalettenPosRefSortEnum.None) As Integration.Paletten.PalettePosReferenceCollection
         ' Without a batch or MHD sort and with batches present, one reference is built per
         ' batch, carrying that batch's quantity and no serial numbers. Otherwise one reference
         ' carries the whole base quantity, all batches and the serial numbers.

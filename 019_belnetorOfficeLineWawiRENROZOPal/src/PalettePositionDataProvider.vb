@@ -37,7 +37,7 @@ Public Class PalettePositionDataProvider
 		' every line is completely loaded, with its sublines, batches, serials and packages,
 		' before the next row is read. Further readers are opened while this one is still
 		' open.
-		Dim reader As Data.IGenericReader = Nothing
+		Dim reader As IGenericReader = Nothing
 		Try
 			Dim pos As PalettePosition
 			' positionen einlesen
@@ -69,7 +69,7 @@ Public Class PalettePositionDataProvider
 	Public Shared Sub DeepLoad(ByVal man As Engine.Mandant, ByVal palettePosition As PalettePosition)
 		' Loads the sublines of one line, recursing into each subline, and then the batches,
 		' serials and packages of that line itself.
-		Dim reader As Data.IGenericReader = Nothing
+		Dim reader As IGenericReader = Nothing
 		Try
 			Dim pos As PalettePosition
 			' positionen einlesen
@@ -132,7 +132,7 @@ Public Class PalettePositionDataProvider
 		' batches, serials and packages. Sublines are not loaded here.
 		Dim pos As PalettePosition
 		Dim sql As New StringBuilder()
-		Dim reader As Data.IGenericReader = Nothing
+		Dim reader As IGenericReader = Nothing
 		Try
 			' positionen einlesen
 			reader = man.MainDevice.GenericConnection.ExecuteReader(SqlPaletten.PalettePositionenSelect(man, palette, belId, belPosId, belPosStId, erfassungsArt))
@@ -170,7 +170,7 @@ Public Class PalettePositionDataProvider
 	Public Shared Sub DeepLoad(ByVal man As Engine.Mandant, ByVal palette As Palette, ByVal lagerbuchung As LagerplatzBuchung)
 		Dim pos As PalettePosition
 		Dim sql As New StringBuilder()
-		Dim reader As Data.IGenericReader = Nothing
+		Dim reader As IGenericReader = Nothing
 		Try
 			' positionen einlesen
 			reader = man.MainDevice.GenericConnection.ExecuteReader(SqlPaletten.PalettePositionenSelect(man, palette, lagerbuchung))
@@ -203,7 +203,7 @@ Public Class PalettePositionDataProvider
 	Public Shared Sub DeepLoad(ByVal man As Engine.Mandant, ByVal palette As Palette, ByVal rueckmeldung As Pps.RueckmeldungEngine.Rueckmeldung)
 		Dim pos As PalettePosition
 		Dim sql As New StringBuilder()
-		Dim reader As Data.IGenericReader = Nothing
+		Dim reader As IGenericReader = Nothing
 		Try
 			' positionen einlesen
 			reader = man.MainDevice.GenericConnection.ExecuteReader(SqlPaletten.PalettePositionenSelect(man, palette, rueckmeldung))
@@ -237,7 +237,7 @@ Public Class PalettePositionDataProvider
 		' filter their batches and serials.
 		Dim pos As PalettePosition
 		Dim sql As New StringBuilder()
-		Dim reader As Data.IGenericReader = Nothing
+		Dim reader As IGenericReader = Nothing
 		Try
 			' positionen einlesen
 			reader = man.MainDevice.GenericConnection.ExecuteReader(SqlPaletten.PalettePositionenSelectInventur(man, palette, zaehllisteId, position))
@@ -605,7 +605,7 @@ Public Class PalettePositionDataProvider
 	''' <param name="position"></param>
 	''' <param name="reader"></param>
 	''' <remarks></remarks>
-	Private Shared Function data2Object(ByVal man As Engine.Mandant, ByVal position As PalettePosition, ByVal reader As Data.IGenericReader) As PalettePosition
+	Private Shared Function data2Object(ByVal man As Engine.Mandant, ByVal position As PalettePosition, ByVal reader As IGenericReader) As PalettePosition
 		' Copies one result row onto a line: master data, units, quantity, weights, source and
 		' origin data, and user fields. It returns the same instance it was given.
 		Try
@@ -737,7 +737,7 @@ Public Class PalettePositionDataProvider
 	''' <param name="charge"></param>
 	''' <param name="reader"></param>
 	''' <remarks></remarks>
-	Private Shared Sub data2ObjectCharge(ByVal man As Engine.Mandant, ByVal charge As Charge, ByVal reader As Data.IGenericReader)
+	Private Shared Sub data2ObjectCharge(ByVal man As Engine.Mandant, ByVal charge As Charge, ByVal reader As IGenericReader)
 		' Quantity and batch number are always present. The index and the running numbers are
 		' read only when the select returns them.
 		charge.Menge = ConversionHelper.ToDecimal(reader("Menge"))
@@ -747,16 +747,6 @@ Public Class PalettePositionDataProvider
 		If reader.Contains("LfdNummerInArtikelCharge") Then charge.LfdNummerInArtikelCharge = ConversionHelper.ToInt32(reader("LfdNummerInArtikelCharge"))
 	End Sub
 
-	''' <summary>
-	''' Same mapping for the integration batch type used inside packages.
-	''' </summary>
-	Private Shared Sub data2ObjectCharge(ByVal man As Engine.Mandant, ByVal charge As belnetor.OfficeLine.Integration.Charge, ByVal reader As Data.IGenericReader)
-		charge.Menge = ConversionHelper.ToDecimal(reader("Menge"))
-		charge.Charge = ConversionHelper.ToString(reader("Charge"))
-		If reader.Contains("AnzeigeIndex") Then charge.AnzeigeIndex = ConversionHelper.ToInt32(reader("AnzeigeIndex"))
-		If reader.Contains("LfdNummerInCharge") Then charge.LfdNummerInCharge = ConversionHelper.ToInt32(reader("LfdNummerInCharge"))
-		If reader.Contains("LfdNummerInArtikelCharge") Then charge.LfdNummerInArtikelCharge = ConversionHelper.ToInt32(reader("LfdNummerInArtikelCharge"))
-	End Sub
 
 	''' <summary>
 	''' data to object serienNr
@@ -765,7 +755,7 @@ Public Class PalettePositionDataProvider
 	''' <param name="serienNr"></param>
 	''' <param name="reader"></param>
 	''' <remarks></remarks>
-	Private Shared Sub data2ObjectSerienNr(ByVal man As Engine.Mandant, ByVal serienNr As SeriennummernEintrag, ByVal reader As Data.IGenericReader)
+	Private Shared Sub data2ObjectSerienNr(ByVal man As Engine.Mandant, ByVal serienNr As SeriennummernEintrag, ByVal reader As IGenericReader)
 		serienNr.Seriennummer = ConversionHelper.ToString(reader("Seriennummer"))
 	End Sub
 
@@ -776,7 +766,7 @@ Public Class PalettePositionDataProvider
 	''' <param name="colli"></param>
 	''' <param name="reader"></param>
 	''' <remarks></remarks>
-	Private Shared Sub data2ObjectColli(ByVal man As Engine.Mandant, ByVal colli As belnetor.OfficeLine.Integration.Colli, ByVal reader As Data.IGenericReader)
+	Private Shared Sub data2ObjectColli(ByVal man As Engine.Mandant, ByVal colli As belnetor.OfficeLine.Integration.Colli, ByVal reader As IGenericReader)
 		' The package id is read again here, although AddColli already received it from the
 		' same row.
 		With colli
@@ -1272,7 +1262,7 @@ Public Class PalettePositionDataProvider
 		Dim traegerTyp As Int16
 		Try
 			If palPos.ParentPalette IsNot Nothing Then
-				Using reader As Data.IGenericReader = man.MainDevice.GenericConnection.ExecuteReader(SqlPaletten.ArtikelLadungstraegerSelect(man, artikelnummer, auspraegungID))
+				Using reader As IGenericReader = man.MainDevice.GenericConnection.ExecuteReader(SqlPaletten.ArtikelLadungstraegerSelect(man, artikelnummer, auspraegungID))
 					While reader.Read()
 						traegerTyp = reader.GetInt16("Typ")
 						If traegerTyp = PalettenEnum.Ladungstraegertyp.Ladungstraeger Then

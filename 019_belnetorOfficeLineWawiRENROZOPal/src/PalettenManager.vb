@@ -79,7 +79,7 @@ Public Class PalettenManager
     ''' </summary>
     Dim _ignoreGARRITIX As Boolean = False
 
-    Public Property IgnoreGARRITIX As Boolean
+    Public Property IgnoreGARRITIX As Boolean Implements IPalettenManager.IgnoreGARRITIX
         Get
             Return _ignoreGARRITIX
         End Get
@@ -93,7 +93,7 @@ Public Class PalettenManager
     ''' </summary>
     Dim _ignorePrepareLagerbuchung As Boolean = False
 
-    Public Property IgnorePrepareLagerbuchung As Boolean
+    Public Property IgnorePrepareLagerbuchung As Boolean Implements IPalettenManager.IgnorePrepareLagerbuchung
         Get
             Return _ignorePrepareLagerbuchung
         End Get
@@ -102,7 +102,7 @@ Public Class PalettenManager
         End Set
     End Property
 
-    Public Shadows ReadOnly Property PalettenDruckJobId As Integer
+    Public Shadows ReadOnly Property PalettenDruckJobId As Integer Implements IPalettenManager.PalettenDruckJobId
         Get
             Return MyBase.PalettenDruckJobId
         End Get
@@ -131,13 +131,13 @@ Public Class PalettenManager
 
     End Sub
 
-    Public Shadows ReadOnly Property BehaviorConfig As BehaviorConfiguration
+    Public Shadows ReadOnly Property BehaviorConfig As BehaviorConfiguration Implements IPalettenManager.BehaviorConfig
         Get
             Return MyBase.BehaviorConfig
         End Get
     End Property
 
-    Public Shadows Property Errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo
+    Public Shadows Property Errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo Implements IPalettenManager.Errors
         Get
             Return MyBase.Errors
         End Get
@@ -148,25 +148,25 @@ Public Class PalettenManager
         End Set
     End Property
 
-    Public Shadows ReadOnly Property PalettenQuell As PalettenCollectionBase
+    Public Shadows ReadOnly Property PalettenQuell As PalettenCollectionBase Implements IPalettenManager.PalettenQuell
         Get
             Return MyBase.PalettenQuell
         End Get
     End Property
 
-    Public Shadows ReadOnly Property PalettenZiel As PalettenCollectionBase
+    Public Shadows ReadOnly Property PalettenZiel As PalettenCollectionBase Implements IPalettenManager.PalettenZiel
         Get
             Return MyBase.PalettenZiel
         End Get
     End Property
 
-    Public Shadows ReadOnly Property PalettenPrint As PalettenCollectionBase
+    Public Shadows ReadOnly Property PalettenPrint As PalettenCollectionBase Implements IPalettenManager.PalettenPrint
         Get
             Return MyBase.PalettenPrint
         End Get
     End Property
 
-    Public Shadows ReadOnly Property Properties As Renlarex.OfficeLine.Shared.ParameterBag
+    Public Shadows ReadOnly Property Properties As Renlarex.OfficeLine.Shared.ParameterBag Implements IPalettenManager.Properties
         Get
             Return MyBase.Properties
         End Get
@@ -186,7 +186,7 @@ Public Class PalettenManager
         Return GetPalette(versandeinheit, belegjahr)
     End Function
 
-    Public Function GetPaletteStamm(ByVal versandeinheit As String, ByVal belegjahr As Short) As IPalette
+    Public Function GetPaletteStamm(ByVal versandeinheit As String, ByVal belegjahr As Short) As IPalette Implements IPalettenManager.GetPaletteStamm
         Return MyBase.GetPaletteStamm(versandeinheit, belegjahr)
     End Function
     Public Overrides Function GetPalettePos(versandeinheit As String, belegjahr As Short, stId As Integer) As PalettePosition
@@ -288,7 +288,7 @@ Public Class PalettenManager
         Me.TrackingQueue.enqueue(_man, evt)
     End Sub
 
-    Public Sub RemovePaletteFromVater(ByVal pal As IPalette)
+    Public Sub RemovePaletteFromVater(ByVal pal As IPalette) Implements IPalettenManager.RemovePaletteFromVater
         MyBase.RemovePaletteFromVater(pal)
     End Sub
 
@@ -598,7 +598,7 @@ Public Class PalettenManager
         End Try
     End Function
 
-    Public Function AddPaletteOffline(ByVal palettePos As IPalettePosition, ByVal lagerPosition As LagerPosition, ByVal belegPosition As BelegPosition) As IPalettePosition
+    Public Function AddPaletteOffline(ByVal palettePos As IPalettePosition, ByVal lagerPosition As LagerPosition, ByVal belegPosition As BelegPosition) As IPalettePosition Implements IPalettenManager.AddPaletteOffline
         Return AddPaletteOffline(palettePos, lagerPosition, Nothing, belegPosition)
     End Function
 
@@ -793,7 +793,7 @@ Public Class PalettenManager
     ''' Rueckmeldung's list. A palette not linked to it returns True with no change, and errors
     ''' are logged and return False.
     ''' </summary>
-    Public Function ExtractPalette(ByVal versandeinheit As String, ByVal belegJahr As Int16, ByVal rueckmeldung As Rueckmeldung) As Boolean
+    Public Function ExtractPalette(ByVal versandeinheit As String, ByVal belegJahr As Int16, ByVal rueckmeldung As Rueckmeldung) As Boolean Implements IPalettenManager.ExtractPalette
         'Reversbuchungen werden bereits im Abfbeleg gebucht
         'hier wird nur aufgeräumt
         ' pal von rueckmeldung verlinken, reference hochsetzen 
@@ -1461,7 +1461,7 @@ Public Class PalettenManager
     ''' Return False inside the Try leaves tan set, so the Finally rolls back everything done so
     ''' far.
     ''' </summary>
-    Public Function ExecuteBeforeOL() As Boolean
+    Public Function ExecuteBeforeOL() As Boolean Implements IPalettenManager.ExecuteBeforeOL
         'Es wird keine Palette betreffende lagerPosition von bestand auf kein 
         Dim ret As Boolean
         Dim tan As Boolean = False
@@ -1544,7 +1544,7 @@ Public Class PalettenManager
     ''' queue, then the AfterSave stock bookings, in one transaction. Any Return False inside
     ''' the Try leaves tan set, so the Finally rolls back.
     ''' </summary>
-    Public Function ExecuteAfterOL() As Boolean
+    Public Function ExecuteAfterOL() As Boolean Implements IPalettenManager.ExecuteAfterOL
 
         Dim tan As Boolean = False
         Try
@@ -2024,12 +2024,12 @@ Public Class PalettenManager
     End Sub
 
 
-    Public Sub PopBehaviorConfig()
+    Public Sub PopBehaviorConfig() Implements IPalettenManager.PopBehaviorConfig
         MyBase.PopBehaviourConfig()
     End Sub
 
     ''' Adds a new BehaviorConfiguration to the collection and set a reference 
-    Public Sub PushBehaviorConfig(ByVal behConfig As BehaviorConfiguration)
+    Public Sub PushBehaviorConfig(ByVal behConfig As BehaviorConfiguration) Implements IPalettenManager.PushBehaviorConfig
         MyBase.PushBehaviourConfig(behConfig)
     End Sub
 
@@ -2204,7 +2204,7 @@ Public Class PalettenManager
         End Get
     End Property
 
-    Public Overloads Function GetNewPalette(ByVal versandeinheit As String, ByVal belegjahr As Short) As IPalette
+    Public Overloads Function GetNewPalette(ByVal versandeinheit As String, ByVal belegjahr As Short) As IPalette Implements IPalettenManager.GetNewPalette
         Return GetNewPalette(versandeinheit, belegjahr, 0)
     End Function
 
@@ -2217,7 +2217,7 @@ Public Class PalettenManager
     ''' Chargen_must_be get yes, the two Belegeditierung checks get no, and other messages keep
     ''' their Result.
     ''' </summary>
-    Private Sub _message_MessageBox(sender As Object, e As MessageBoxEventArgs)
+    Private Sub _message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         Select Case e.MessageNumber
             Case MessageId.Delete_JobMemo_Lagerplatz
                 e.Result = vbYes
@@ -2237,7 +2237,7 @@ Public Class PalettenManager
         Call Me.PreparePaletteUmbuchung(CType(palette, Palette), zielLagerPlatzId, bewegungsArt, reference)
     End Sub
 
-    Public Shadows Property SilentMode As Boolean
+    Public Shadows Property SilentMode As Boolean Implements IPalettenManager.SilentMode
         Get
             Return MyBase.SilentMode
         End Get
@@ -2251,7 +2251,7 @@ Public Class PalettenManager
     ''' same place: one out with the old quantity and one in with the new. For example, old 10
     ''' and new 7 give out 10 and in 7, and new 0 gives only out 10.
     ''' </summary>
-    Public Sub SetStammdatenPalettePos(ByVal palPos As IPalettePosition)
+    Public Sub SetStammdatenPalettePos(ByVal palPos As IPalettePosition) Implements IPalettenManager.SetStammdatenPalettePos
         Dim stammPos As PalettePosition = GetPalettePosStamm(palPos.Versandeinheit, palPos.Belegjahr, palPos.StID)
         Dim tmpPal As Palette = stammPos.ParentPalette.Clone(False)
         Dim tmpPPos As PalettePosition = tmpPal.AddPosition(stammPos.StID)
@@ -2280,19 +2280,19 @@ Public Class PalettenManager
         End If
     End Sub
 
-    Public Overloads Function PreparePrint(ByVal palette As IPalette, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean
+    Public Overloads Function PreparePrint(ByVal palette As IPalette, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean Implements IPalettenManager.PreparePrint
         Return PreparePrint(CType(palette, Palette), 0, CType(0, Erfassungsart), bericht, drucker, anzahlEtiketten, preview)
     End Function
 
-    Public Overloads Function PreparePrint(ByVal palette As IPalette, ByVal belID As Integer, ByVal erfassungsart As Erfassungsart, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean
+    Public Overloads Function PreparePrint(ByVal palette As IPalette, ByVal belID As Integer, ByVal erfassungsart As Erfassungsart, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean Implements IPalettenManager.PreparePrint
         Return PreparePrint(CType(palette, Palette), belID, erfassungsart, bericht, drucker, anzahlEtiketten, preview, "")
     End Function
 
-    Public Overloads Function PreparePrint(ByVal paletten As PalettenCollectionBase, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean
+    Public Overloads Function PreparePrint(ByVal paletten As PalettenCollectionBase, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean Implements IPalettenManager.PreparePrint
         Return MyBase.PreparePrint(CType(paletten, PalettenCollection), 0, CType(0, Erfassungsart), bericht, drucker, anzahlEtiketten, preview)
     End Function
 
-    Public Overloads Function PreparePrint(ByVal paletten As PalettenCollectionBase, ByVal belID As Integer, ByVal erfassungsart As Erfassungsart, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean
+    Public Overloads Function PreparePrint(ByVal paletten As PalettenCollectionBase, ByVal belID As Integer, ByVal erfassungsart As Erfassungsart, ByVal bericht As String, ByVal drucker As String, ByVal anzahlEtiketten As Short, ByVal preview As Boolean) As Boolean Implements IPalettenManager.PreparePrint
         Return MyBase.PreparePrint(CType(paletten, PalettenCollection), belID, erfassungsart, bericht, drucker, anzahlEtiketten, preview)
     End Function
 
@@ -2300,14 +2300,14 @@ Public Class PalettenManager
         Return MyBase.PreparePrint(versandeinheit, belegjahr, belid, erfassungsart, bericht, drucker, anzahlEtiketten, preview)
     End Function
 
-    Public ReadOnly Property Druckmodus As abaEnum.DruckModusBerichte
+    Public ReadOnly Property Druckmodus As abaEnum.DruckModusBerichte Implements IPalettenManager.Druckmodus
         Get
             Return MyBase.Druckmodus
         End Get
     End Property
 
 
-    Public ReadOnly Property PaletteDruckCollection As PaletteDruckCollectionBase
+    Public ReadOnly Property PaletteDruckCollection As PaletteDruckCollectionBase Implements IPalettenManager.PaletteDruckCollection
         Get
             Return MyBase.PaletteDruckCollection
         End Get

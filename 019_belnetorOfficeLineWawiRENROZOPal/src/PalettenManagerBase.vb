@@ -77,7 +77,7 @@ Public MustInherit Class PalettenManagerBase
 
 #Region " Eigenschaften "
 
-    Property Errors As ApplicationStateInfo Implements IPalettenManagerBase.Errors
+    Property Errors As ApplicationStateInfo
         Get
             If _errors Is Nothing Then
                 _errors = New ApplicationStateInfo()
@@ -102,7 +102,7 @@ Public MustInherit Class PalettenManagerBase
         End Set
     End Property
 
-    Public Property PalettenDruckJobId() As Integer Implements IPalettenManagerBase.PalettenDruckJobId
+    Public Property PalettenDruckJobId() As Integer
         Get
             Return _palettenPrintJobId
         End Get
@@ -111,7 +111,7 @@ Public MustInherit Class PalettenManagerBase
         End Set
     End Property
 
-    ReadOnly Property PaletteDruckCollection() As PaletteDruckCollection Implements IPalettenManagerBase.PaletteDruckCollection
+    ReadOnly Property PaletteDruckCollection() As PaletteDruckCollection
         Get
             If _paletteDruckCollection Is Nothing Then _paletteDruckCollection = New PaletteDruckCollection
             Return _paletteDruckCollection
@@ -124,19 +124,19 @@ Public MustInherit Class PalettenManagerBase
         End Get
     End Property
 
-    ReadOnly Property BehaviorConfig As BehaviorConfiguration Implements IPalettenManagerBase.BehaviorConfig
+    ReadOnly Property BehaviorConfig As BehaviorConfiguration
         Get
             Return _behaviourConfig
         End Get
     End Property
 
-    ReadOnly Property PalettenQuell As PalettenCollection Implements IPalettenManagerBase.PalettenQuell
+    ReadOnly Property PalettenQuell As PalettenCollection
         Get
             Return _palettenQuell
         End Get
     End Property
 
-    ReadOnly Property PalettenZiel As PalettenCollection Implements IPalettenManagerBase.PalettenZiel
+    ReadOnly Property PalettenZiel As PalettenCollection
         Get
             Return _palettenZiel
         End Get
@@ -154,7 +154,7 @@ Public MustInherit Class PalettenManagerBase
         End Get
     End Property
 
-    Public ReadOnly Property Properties As ParameterBag Implements IPalettenManagerBase.Properties
+    Public ReadOnly Property Properties As ParameterBag
         Get
             If _properties Is Nothing Then _properties = New ParameterBag
             Return _properties
@@ -164,8 +164,8 @@ Public MustInherit Class PalettenManagerBase
 
 #Region " Message "
 
-    Public Event MessageBox As EventHandler(Of Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs) Implements IPalettenManagerBase.MessageBox
-    Public Event Progress As EventHandler(Of belnetor.OfficeLine.Integration.ProgressEventArgs) Implements IPalettenManagerBase.Progress
+    Public Event MessageBox As EventHandler(Of Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
+    Public Event Progress As EventHandler(Of belnetor.OfficeLine.Integration.ProgressEventArgs)
 
     Protected Overridable Sub OnMessageBox(e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         RaiseEvent MessageBox(Me, e)
@@ -192,7 +192,7 @@ Public MustInherit Class PalettenManagerBase
     ''' <param name="e">Detailierte Informationen zur Eigenschaft _
     ''' <see cref="MessageBoxEventArgs.Handled">Handled</see> und _
     ''' <see cref="MessageBoxEventArgs.Result">Result</see>.</param>
-    Public Overridable Sub Message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs) Implements IPalettenManagerBase.Message_MessageBox
+    Public Overridable Sub Message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         belnetor.OfficeLine.Integration.BasicFunctions.Message_MessageBox(sender, e)
     End Sub
 
@@ -203,7 +203,7 @@ Public MustInherit Class PalettenManagerBase
     ''' <summary>
     ''' Sub ids start at 1 and only grow within one instance. Three prepared labels get 1, 2 and 3.
     ''' </summary>
-    Public Function GetNextDruckIdSubID() As Integer Implements IPalettenManagerBase.GetNextDruckIdSubID
+    Public Function GetNextDruckIdSubID() As Integer
         _palettenPrintJobIdSub += 1
         Return _palettenPrintJobIdSub
     End Function

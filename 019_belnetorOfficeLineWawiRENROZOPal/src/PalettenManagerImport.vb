@@ -158,7 +158,7 @@ Public Class PalettenManagerImport
     End Try
   End Sub
 
-  Public Overrides Function Execute() As Boolean
+  Public Overrides Function Execute() As Boolean Implements IPalettenManagerImport.Execute
     Try
       ' Per-position events are queued in ProcessZugang, so none are added here.
       If (_trackingForPalPos) Then
@@ -235,7 +235,7 @@ Public Class PalettenManagerImport
 
 #Region "Overrides ImportBase"
 
-  Public Shadows Property Errors() As ApplicationStateInfo
+  Public Shadows Property Errors() As ApplicationStateInfo Implements IPalettenManagerImport.Errors
     Get
       Return MyBase.Errors
     End Get

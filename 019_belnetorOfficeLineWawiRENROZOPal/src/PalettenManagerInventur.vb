@@ -422,7 +422,7 @@ Public Class PalettenManagerInventur
     End Function
 
 
-    Public Sub ResetInventurData() Implements IPalettenManagerInventur.ResetInventurData
+    Public Sub ResetInventurData()
 
     End Sub
 
@@ -581,7 +581,7 @@ Public Class PalettenManagerInventur
         End If
     End Function
 
-    Public Function SaveState() As Boolean
+    Public Function SaveState() As Boolean Implements IPalettenManagerInventur.SaveState
         ' Alle in _ivBelPosPalettenCache vorhandenen Zuordnungen speichern
         For Each pkey As String In _ivBelPosPalettenCache.Keys
             ' Reverses the key format built in GetPaletten: list id before the colon, position

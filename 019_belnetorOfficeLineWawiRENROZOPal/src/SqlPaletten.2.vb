@@ -17,7 +17,7 @@ Partial Public Class SqlPaletten
 
 #Region "Collis, Chargen, Ladungsträger, Container"
 
-  Public Shared Function SerienNrnSelect(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal palettePos As PalettePosition, ByVal rueckmeldung As Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung) As String
+  Public Overloads Shared Function SerienNrnSelect(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal palettePos As PalettePosition, ByVal rueckmeldung As Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung) As String
     Dim sb As New Text.StringBuilder
     ' READUNCOMMITTED does not wait on locks and can return rows that other transactions have
     ' not yet committed. All values are formatted into the SQL text rather than bound as

@@ -17,14 +17,6 @@ Partial Public Class SqlPaletten
     ' abaLadungstraeger
     Public Const TABLE_LADUNGSTRAEGER As String = "abaLadungstraeger"
 
-    ' abaEKLadungstraeger
-    Public Const TABLE_LADUNGSTRAEGER_EK As String = "abaEKLadungstraeger"
-
-    ' abaVKLadungstraeger
-    Public Const TABLE_LADUNGSTRAEGER_VK As String = "abaVKLadungstraeger"
-
-    Public Const TABLE_LADUNGSTRAEGER_MDE As String = "abaMdeBelegeLadungstraeger"
-
 #Region "Komissionierung"
 
     ' Palettenangaben 

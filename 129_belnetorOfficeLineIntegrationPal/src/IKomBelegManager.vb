@@ -14,6 +14,10 @@ Public Interface IKomBelegManager
     ReadOnly Property KomBelege() As KomBelegeCollectionBase
     ReadOnly Property CurrentKomBeleg() As IKomBeleg
     Property SilentMode As Boolean
+    ' reported by 019's KomBelegManager while it saves the picking documents (defined by no folder)
+    Event Progress As EventHandler(Of belnetor.OfficeLine.Integration.ProgressEventArgs)
+    ''' <summary>Saves the picking documents and books their stock movements (saveByWarnings: save despite warnings).</summary>
+    Sub Execute(ByVal saveByWarnings As Boolean)
 #End Region
 
 #Region "AddPosition(s)"

@@ -2,16 +2,16 @@
 ' no folder defines (019 implements the interfaces and derives its collections from these).
 Imports System.Collections.ObjectModel
 
-''' <summary>Pallets keyed by Versandeinheit and Belegjahr (PalettenKey).</summary>
+''' <summary>Pallets keyed by their CollectionKey (by default Versandeinheit:Belegjahr, as PalettenKey gives it).</summary>
 Public Class PalettenCollectionBase
     Inherits KeyedCollection(Of String, IPalette)
 
     Public Shared Function PalettenKey(versandeinheit As String, belegJahr As Short) As String
-        Return versandeinheit & "|" & belegJahr
+        Return versandeinheit & ":" & belegJahr
     End Function
 
     Protected Overrides Function GetKeyForItem(item As IPalette) As String
-        Return PalettenKey(item.Versandeinheit, item.Belegjahr)
+        Return item.CollectionKey
     End Function
 End Class
 

@@ -1,0 +1,39 @@
+' The pallets of a document, document position, parts list line, stock booking, production feedback or parent pallet
+' (defined by no folder; 019, 016 and 020 name it): 129's PalettenCollectionBase keyed by CollectionKey, with the owner
+' it was read for.
+Imports belnetor.OfficeLine.Integration.Paletten
+Imports Renlarex.OfficeLine.Engine
+Imports Renlarex.OfficeLine.Shared
+
+Public Class PalettenCollection
+    Inherits PalettenCollectionBase
+
+    Private ReadOnly _man As Mandant
+    Private ReadOnly _parent As Object
+    Private ReadOnly _errors As ApplicationStateInfo
+
+    Public Sub New(ByVal man As Mandant)
+        Me.New(man, Nothing, Nothing)
+    End Sub
+
+    ''' <summary>parent: the object the pallets belong to (Beleg, BelegPosition, BelegStueckliste, LagerplatzBuchung,
+    ''' Rueckmeldung or the parent Palette); errors: where problems are reported (a new one when Nothing).</summary>
+    Public Sub New(ByVal man As Mandant, ByVal parent As Object, ByVal errors As ApplicationStateInfo)
+        _man = man
+        _parent = parent
+        _errors = If(errors, New ApplicationStateInfo)
+    End Sub
+
+    Public ReadOnly Property Parent As Object
+        Get
+            Return _parent
+        End Get
+    End Property
+
+    Public ReadOnly Property Errors As ApplicationStateInfo
+        Get
+            Return _errors
+        End Get
+    End Property
+
+End Class
