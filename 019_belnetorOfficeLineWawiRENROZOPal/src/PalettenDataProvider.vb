@@ -914,7 +914,7 @@ Public Class PalettenDataProvider
         Dim adr As Integer
 
         ' Runs only for the production variant VAR_PROD_BRARARIX.
-        If RVB.Basic.BasicFunctions.GetVarianteProduktion(man) <> RVB.Basic.abaEnum.VAR_PROD_BRARARIX Then Exit Sub
+        If Basic.BasicFunctions.GetVarianteProduktion(man) <> Basic.abaEnum.VAR_PROD_BRARARIX Then Exit Sub
 
         Try
             builder.Append("SELECT TOP 1 Fremdfertiger FROM ELBELORPpsFaBelegePositionen WITH (ReadUnCommitted)")
@@ -1180,7 +1180,7 @@ Public Class PalettenDataProvider
             Else
                 ' The key overload throws when the pallet does not exist. The KomBeleg
                 ' overload below leaves the object unchanged instead.
-                Throw New OfficeLineException(RVB.Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, String.Format(My.Resources.ErrorPaletteInit, String.Format("{0}:{1}", versandeinheit, belegjahr))))
+                Throw New OfficeLineException(Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, String.Format(My.Resources.ErrorPaletteInit, String.Format("{0}:{1}", versandeinheit, belegjahr))))
             End If
 
         Catch ex As Exception
@@ -1504,7 +1504,7 @@ Public Class PalettenDataProvider
             If palette.LagerPlatzIdOld = palette.LagerplatzID And palette.BewegungsId > 0 Then Exit Sub
         End If
 
-        palette.BewegungsId = RVB.Basic.BasicFunctions.GetPalettenTan(man, "abaPaletteBewegung", 1)
+        palette.BewegungsId = Basic.BasicFunctions.GetPalettenTan(man, "abaPaletteBewegung", 1)
 
     End Sub
 
@@ -1519,7 +1519,7 @@ Public Class PalettenDataProvider
                 ' Only collis with ColliId 0 or less get a number. The call can therefore
                 ' repeat without drawing more numbers, as the KomBeleg save does.
                 If Not (colli.ColliId > 0) Then
-                    colli.ColliId = RVB.Basic.BasicFunctions.GetPalettenTan(man, "abaPalettenPosCollis", 1)
+                    colli.ColliId = Basic.BasicFunctions.GetPalettenTan(man, "abaPalettenPosCollis", 1)
                 End If
             Next
         Next
@@ -1542,7 +1542,7 @@ Public Class PalettenDataProvider
         ' The GARRITIX list runs before any pallet is written. A cancel adds error 25020 and
         ' throws, and nothing is saved.
         man.ExecuteGARRITIX( _
-            RVB.Basic.RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(Integration.abaEnum.abaGarritixListId.PalettenStammdatenSave), context)
+            Basic.RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(Integration.abaEnum.abaGarritixListId.PalettenStammdatenSave), context)
 
         If context.Cancel Then
             context.Errors.AppendError(25020, "Fehler bei GARRITIX Call belnetorPalettenStammdatenSave")
@@ -2577,7 +2577,7 @@ Public Class PalettenDataProvider
         ' The duplicate check applies only to a given key. A generated key is not checked
         ' against existing pallets.
         If Not String.IsNullOrEmpty(versandeinheit) Then
-            If PaletteExists(man, versandeinheit, belegjahr) = True Then Throw New OfficeLineException(RVB.Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, String.Format(My.Resources.PaletteBereitsVorhanden, versandeinheit)))
+            If PaletteExists(man, versandeinheit, belegjahr) = True Then Throw New OfficeLineException(Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, String.Format(My.Resources.PaletteBereitsVorhanden, versandeinheit)))
         End If
 
         palette = New Palette(man, Nothing)
@@ -2656,7 +2656,7 @@ Public Class PalettenDataProvider
                 builder.AppendFormat("Mandant = {0} AND BelID = {1} AND Fertigungsart = '{2}'", man.Id, rm.BelegHandle, "FF")
                 Dim isFremdFertigung As Boolean = DirectCast(man.MainDevice, GenericDevice).GenericConnection.Lookup.RowExists("BelID", "ELBELORPpsFaBelege WITH (ReadUnCommitted)", builder.ToString)
 
-                lagerplatzId = RVB.Basic.BasicFunctions.GetLagerplatzForRueckmeldung(man, rm, isFremdFertigung)
+                lagerplatzId = Basic.BasicFunctions.GetLagerplatzForRueckmeldung(man, rm, isFremdFertigung)
 
 
                 If rm.Lagerplaetze Is Nothing Then
@@ -2727,7 +2727,7 @@ Public Class PalettenDataProvider
         Dim allowUnklar As Boolean = ConversionHelper.ToBoolean(man.PropertyManager.GetValue(250203972))
         ' Articles without pallets and external production (Fremdfertigung) always allow
         ' unclear quantities. Property 250203972 decides only for the rest.
-        If Not RVB.Basic.BasicFunctions.IstPalettenArtikel(man, artikelnummer) Then
+        If Not Basic.BasicFunctions.IstPalettenArtikel(man, artikelnummer) Then
             'wenn der Artikel keine Palette führt, muss auch nicht der Bestand geprüft werden.
             'dann dürfen auch unklare verwendet werden. ABA-60723
             allowUnklar = True
@@ -2830,7 +2830,7 @@ Public Class PalettenDataProvider
                     ' feedback object only False is returned.
                     If palPosReferences.MengeBasisReserved < lagerplatz.MengeBasis And Not allowUnklar Then
                         Dim meldungFehler As String
-                        meldungFehler = String.Format(RVB.Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, My.Resources.ErrRmMaNichtGenuegendMengeVerfuegbareNVE),
+                        meldungFehler = String.Format(Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, My.Resources.ErrRmMaNichtGenuegendMengeVerfuegbareNVE),
                                                       artikelnummer,
                                                       LagerHelper.GetLagerkennung(man, lagerplatz.PlatzHandle),
                                                       lagerplatz.MengeBasis,

@@ -67,6 +67,24 @@ Public Class BehaviorConfiguration
     Public Property LagerWirkung As PalettenEnum.PalLagerWirkung
     Public Property Split As Boolean
     Public Property GesperrtePalettenZulaessig As Boolean
+    ' the further settings 019's BehaviourConfigurationDataProvider fills (abaPalBehaviour columns) and its managers read
+    Public Property PalettePruefBestand As PalettenEnum.PalettenBestandCheck
+    Public Property OnlineKommisionierungModus As belnetor.OfficeLine.Integration.OnlineKommissionierungModus
+    Public Property IstPalettenLagerplatzAktualisieren As Boolean
+    Public Property IstVerteiltePalettenZusammenfassen As Boolean
+    Public Property IstMengePalettenAenderbar As Boolean
+    Public Property NichtVorhandenePalettenZulaessig As Boolean
+    Public Property PaletteNegativeMengeZulassig As Boolean
+    Public Property IgnoreResetMenge As Boolean
+    ''' <summary>Whether a pallet booked out of its parent pallet is detached from it.</summary>
+    Public Property RemoveFromVater As Boolean = True
+    ''' <summary>True while the manager undoes a booking (between two Reverce calls).</summary>
+    Public Property IsReversed As Boolean
+
+    ''' <summary>Switches between booking and undoing a booking.</summary>
+    Public Sub Reverce()
+        IsReversed = Not IsReversed
+    End Sub
 End Class
 
 Public Class PalettenEnum
@@ -77,18 +95,54 @@ Public Class PalettenEnum
         Zugang = 1
         Abgang = 2
         Umbuchung = 3
+        ' names and kinds of 019: stock kept on the pallet, first entry of the year, first entry with stock (distinct: 019
+        ' switches on all four); the rest further names of Keine
+        Bestand = 4
+        Jahreszugang = 5
+        jahresZugangMitBestand = 6
+        palInEigeneMenge = 7
+        ausTerminal = 8
+        KeineBuchung = Keine
+        kein = Keine
+        nichts = Keine
+    End Enum
+
+    ''' <summary>Whether a booking checks that the pallet is in stock (abaPalBehaviour.PruefPalInBest; values as 026's PalettenBestandCheck).</summary>
+    Public Enum PalettenBestandCheck As Short
+        KeinePruefung = 0
+        Warnung = 1
+        Fehler = 2
+        Ignorieren = KeinePruefung
+        NichtPruefen = KeinePruefung
+        IgnoriereUnterschreitung = KeinePruefung
+        Warn = Warnung
+        Yes = Fehler
+        AbbruchWennKeinerDa = Fehler
+        ' names of 019: check once per pallet / on every booking
+        Einmalig = 7
+        Immer = 8
     End Enum
 
     ''' <summary>Kind of a load carrier line (values as belnetor.RENROZO.Paletten.Ladungstraegertyp of 026).</summary>
     Public Enum Ladungstraegertyp
         Ladungstraeger = 0
         Lagentrenner = 1
+        ' further names (019): the pallet's carrier line and the layer line; Beleg: a carrier of the document itself
+        Palette = Ladungstraeger
+        Paletten = Ladungstraeger
+        Ladungstraegerzeile = Ladungstraeger
+        Lage = Lagentrenner
+        Lagentrennerzeile = Lagentrenner
+        Beleg = 2
     End Enum
 
     ''' <summary>How the number of load carriers is worked out (values as 026's LadungstraegerBerechnungsart).</summary>
     Public Enum LadungstraegerBerechnungsart
         AnzahlProPalette = 0
         AnzahlProLage = 1
+        ' names of 019: per carton (of the pallet) and per carton layer
+        ProKarton = AnzahlProPalette
+        ProKartonLage = AnzahlProLage
     End Enum
 
     ''' <summary>Who caused a load carrier movement.</summary>
@@ -96,6 +150,10 @@ Public Class PalettenEnum
         Auto = 0
         Lieferant = 1
         Ruecklieferung = 2
+        ' names of 019
+        Lief = Lieferant
+        Rueck = Ruecklieferung
+        Rueckgabe = Ruecklieferung
     End Enum
 
 End Class
