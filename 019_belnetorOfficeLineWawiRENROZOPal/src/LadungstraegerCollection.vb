@@ -3,4 +3,14 @@ Imports belnetor.OfficeLine.Integration.Paletten
 Public Class LadungstraegerCollection
     Inherits LadungstraegerCollectionBase
 
+    Public Overloads Sub Merge(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal carriers As LadungstraegerCollectionBase)
+        Merge(carriers)
+    End Sub
+
+    ''' <summary>Replaces the carriers by copies of those of source.</summary>
+    Public Sub CopyValues(ByVal source As LadungstraegerCollectionBase)
+        Clear()
+        Merge(source)
+    End Sub
+
 End Class

@@ -64,5 +64,23 @@ Partial Public Class PalettePosition
     Private _versandeinheit As String
     Private _zielFaBelID As Integer
     Private _zielFaBelPosID As Integer
+    Private _chargenpflicht As Boolean
+    Private _seriennummernpflicht As Boolean
+
+    ' plain data of the position (columns of abaPalettenPos) that 019 reads and sets
+    Public Property AnzahlIEKartonProLage As Integer
+    Public Property EANHandelseinheit As String
+    Public Property EANHandelseinheitIndustrie As String
+    Public Property EANVerbrauchereinheit As String
+    Public Property LageHoehe As Decimal
+    Public Property Langtext As String
+    Public Property ReferenzArtikelnummer As String
+    Public Property SourceBelegJahr As Short
+    Public Property SourceNVE As String
+    Public Property SourceRefStID As Integer
+    Public Property SourceStID As Integer
+    Public Property StatusBearbeiter As String
+    Public Property StatusDatum As Date
+    Public Property StuecklistenAndruck As Boolean
 
 End Class

@@ -16,4 +16,15 @@ Public Class PalettePositionenCollection
         End Get
     End Property
 
+    ''' <summary>The highest StID of the positions (0 when there is none).</summary>
+    Public ReadOnly Property MaxStID As Integer
+        Get
+            Dim max As Integer = 0
+            For Each p As IPalettePosition In Me
+                If p.StID > max Then max = p.StID
+            Next
+            Return max
+        End Get
+    End Property
+
 End Class

@@ -36,4 +36,31 @@ Public Class PalettenCollection
         End Get
     End Property
 
+    ''' <summary>A collection of the same owner holding a copy of each pallet (a snapshot of the loaded state).</summary>
+    Public Function Clone() As PalettenCollection
+        Dim copy As New PalettenCollection(_man, _parent, _errors)
+        For Each p As Palette In Me
+            copy.Add(p.Clone())
+        Next
+        Return copy
+    End Function
+
+    ''' <summary>The stock references of all positions of all pallets (see Palette.ToPalPosReferenceCollection).</summary>
+    Public Function ToPalPosReferenceCollection(ByVal sortPaletten As abaEnumPal.PalettenPosRefSortEnum) As PalettePosReferenceCollection
+        Dim result As New PalettePosReferenceCollection
+        For Each p As Palette In Me
+            result.Merge(p.ToPalPosReferenceCollection(sortPaletten), True)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>The load carriers of all pallets (with those of their child pallets when mitChildPaletten).</summary>
+    Public Function GetLadungstraegerCollection(ByVal mitChildPaletten As Boolean) As LadungstraegerCollection
+        Dim result As New LadungstraegerCollection
+        For Each p As Palette In Me
+            result.Merge(p.GetLadungstraegerCollection(mitChildPaletten))
+        Next
+        Return result
+    End Function
+
 End Class

@@ -27,9 +27,9 @@ Public Class abaEnum
     ''' <summary>Quantity kinds of an article (values as Renlarex.OfficeLine.Engine.ArtikelMengenart).</summary>
     Public Enum abaArtikelMengenart As Short
         MengenartBasis = 0
-        MengenartHandel = 1
-        MengenartVerpackung = 2
-        MengenartLager = 3
+        MengenartLager = 1
+        MengenartHandel = 2
+        MengenartVerpackung = 3
     End Enum
 
 End Class

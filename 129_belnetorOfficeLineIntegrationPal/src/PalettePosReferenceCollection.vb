@@ -13,6 +13,39 @@ Public Class PalettePosReferenceCollection
         End Get
     End Property
 
+    ''' <summary>Set when the references were chosen by hand (not by the stock sort).</summary>
+    Public Property IstManuell As Boolean
+
+    ''' <summary>The base quantity reserved on all references.</summary>
+    Public ReadOnly Property MengeBasisReserved As Decimal
+        Get
+            Dim sum As Decimal = 0
+            For Each r As IPalettePosReference In Me
+                If r.ReservedLagerPos IsNot Nothing Then sum += r.ReservedLagerPos.MengeBasis
+            Next
+            Return sum
+        End Get
+    End Property
+
+    ''' <summary>Reserves mengeBasis on the references in their order, each up to its stock.</summary>
+    Public Sub Reserve(ByVal mengeBasis As Decimal)
+        Dim rest As Decimal = mengeBasis
+        For Each r As PalettePosReference In Me
+            Dim lp As Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition = r.ToLagerPos()
+            lp.MengeBasis = Math.Min(rest, r.MengeBasisBestand)
+            lp.Menge = lp.MengeBasis
+            r.Reserve(lp)
+            rest -= lp.MengeBasis
+        Next
+    End Sub
+
+    ''' <summary>Reserves the whole stock of every reference.</summary>
+    Public Sub ReserveAll()
+        For Each r As PalettePosReference In Me
+            r.Reserve(r.ToLagerPos())
+        Next
+    End Sub
+
     ''' <summary>Adds the references of items; one whose key is already here is merged into it (mergeBestand: its quantity too).</summary>
     Public Sub Merge(items As PalettePosReferenceCollectionBase, mergeBestand As Boolean)
         For Each r As IPalettePosReference In items

@@ -34,6 +34,39 @@ Public Class LadungstraegerCollectionBase
         Next
         Return copy
     End Function
+
+    ' Lookup and merging by Kennzeichen, as 019 and 131 (EtikettenConfig.Lagentrenner) use the collection.
+    Default Public Overloads ReadOnly Property Item(ByVal kennzeichen As String) As ILadungstraeger
+        Get
+            Return Find(Function(lt) lt.Kennzeichen = kennzeichen)
+        End Get
+    End Property
+
+    Public Function ContainsLagentrenner(ByVal kennzeichen As String) As Boolean
+        Return FindIndex(Function(lt) lt.Kennzeichen = kennzeichen) >= 0
+    End Function
+
+    ''' <summary>Adds lt; a carrier of the same kind and Kennzeichen already here takes over its count instead.</summary>
+    Public Sub Merge(ByVal lt As ILadungstraeger)
+        Dim own As ILadungstraeger = Find(Function(x) x.Kennzeichen = lt.Kennzeichen AndAlso x.Typ = lt.Typ)
+        If own Is Nothing Then
+            Add(lt)
+            lt.ParentCollection = Me
+        Else
+            own.Anzahl += lt.Anzahl
+        End If
+    End Sub
+
+    Public Sub Merge(ByVal carriers As LadungstraegerCollectionBase)
+        If carriers Is Nothing Then Return
+        For Each lt As ILadungstraeger In carriers.ToArray()
+            Merge(lt.Clone())
+        Next
+    End Sub
+
+    ''' <summary>Called by a carrier before its key changes; the collection finds carriers by Kennzeichen, so nothing is re-keyed.</summary>
+    Public Sub RefreshKey(ByVal lt As ILadungstraeger, ByVal newKey As String)
+    End Sub
 End Class
 
 Public Class PaletteDruckCollectionBase

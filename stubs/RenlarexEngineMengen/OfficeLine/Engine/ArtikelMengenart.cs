@@ -43,6 +43,12 @@ namespace Renlarex.OfficeLine.Engine
         Verpackungs = VerpackungsMengeneinheitVK,
         // the packing levels an MDE position is read in (MdeBeleg): single packing, double packing
         Einzelverpackung = LagerMengeneinheit,
-        Doppelverpackung = VerpackungsMengeneinheit
+        Doppelverpackung = VerpackungsMengeneinheit,
+        // names of the pallet positions (019): base, stock, sales and sales packing unit; a stock movement counts in stock units
+        StammME = Basismengeneinheit,
+        LMEmengenart = LagerMengeneinheit,
+        Lagerbewegung = LagerMengeneinheit,
+        VKmengenart = VerpackungsMengeneinheit,
+        VPmengenart = VerpackungsMengeneinheitVK
     }
 }
