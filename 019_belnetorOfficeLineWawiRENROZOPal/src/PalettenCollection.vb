@@ -36,6 +36,13 @@ Public Class PalettenCollection
         End Get
     End Property
 
+    ''' <summary>The pallet under key, as 019's Palette.</summary>
+    Default Public Overloads ReadOnly Property Item(ByVal key As String) As Palette
+        Get
+            Return DirectCast(MyBase.Item(key), Palette)
+        End Get
+    End Property
+
     ''' <summary>A collection of the same owner holding a copy of each pallet (a snapshot of the loaded state).</summary>
     Public Function Clone() As PalettenCollection
         Dim copy As New PalettenCollection(_man, _parent, _errors)

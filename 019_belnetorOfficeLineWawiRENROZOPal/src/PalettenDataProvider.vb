@@ -355,7 +355,7 @@ Public Class PalettenDataProvider
         Catch ex As Exception
             Throw
         End Try
-        Return Nothing
+        Return pe
     End Function
 
 #End Region

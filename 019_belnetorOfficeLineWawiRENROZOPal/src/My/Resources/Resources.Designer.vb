@@ -267,6 +267,66 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property ErrorInvalidEmptyPalette() As String
+            Get
+                Return ResourceManager.GetString("ErrorInvalidEmptyPalette", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ErrorMischpaletteNotAllowed() As String
+            Get
+                Return ResourceManager.GetString("ErrorMischpaletteNotAllowed", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ErrorPaletteGespert() As String
+            Get
+                Return ResourceManager.GetString("ErrorPaletteGespert", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ErrorPaletteNotInBestand() As String
+            Get
+                Return ResourceManager.GetString("ErrorPaletteNotInBestand", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ErrorPalettePosNotExists() As String
+            Get
+                Return ResourceManager.GetString("ErrorPalettePosNotExists", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property MessagePalette() As String
+            Get
+                Return ResourceManager.GetString("MessagePalette", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property MsgPaletteUmbuchungKorrektur() As String
+            Get
+                Return ResourceManager.GetString("MsgPaletteUmbuchungKorrektur", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property UserFieldPaletteBruttowert() As String
+            Get
+                Return ResourceManager.GetString("UserFieldPaletteBruttowert", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property UserFieldPaletteBruttowertWkz() As String
+            Get
+                Return ResourceManager.GetString("UserFieldPaletteBruttowertWkz", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ZahlungskondNachnahme() As String
+            Get
+                Return ResourceManager.GetString("ZahlungskondNachnahme", Culture)
+            End Get
+        End Property
+
     End Module
 
 End Namespace

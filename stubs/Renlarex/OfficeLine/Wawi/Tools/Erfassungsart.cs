@@ -99,6 +99,14 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         EK_Bestellung = Einkauf,
         ErfVonBeschaffung = Einkauf,
         Lieferant = Einkauf,
-        PPS_Fertigungsauftrag = 4600
+        PPS_Fertigungsauftrag = 4600,
+        // names of the pallet module (019): sales/purchase area and goods issue/receipt books are the sales/purchase
+        // captures; a parts-list line and a document as the object a pallet position refers to are kinds of their own
+        VK_Bereich = Verkauf,
+        EK_Bereich = Einkauf,
+        Warenausgangsbuch = Verkauf,
+        Wareneingangsbuch = Einkauf,
+        Stueckliste = 4700,
+        Beleg = 4800
     }
 }
