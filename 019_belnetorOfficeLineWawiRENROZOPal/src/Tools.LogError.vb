@@ -1,0 +1,8 @@
+' The error logging 019's callers reach as Tools.LogError (or LogError): that of 011's Integration.Tools.
+Partial Module Tools
+
+    Public Sub LogError(ByVal ex As System.Exception, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo)
+        belnetor.OfficeLine.Integration.Tools.LogError(ex, errors)
+    End Sub
+
+End Module
