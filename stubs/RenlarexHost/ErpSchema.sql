@@ -3344,3 +3344,12 @@ CREATE TABLE ELBELORBuchungserfassungSitzungen (
     Bezeichnung varchar(255) NULL, Buchungsdatum datetime NULL, Datum datetime NULL, Journal smallint NULL, IstOffen smallint NULL,
     PRIMARY KEY (Mandant, Sitzung))
 GO
+-- 019 (pallets: address of a picking document): the rest of the postal address
+ALTER TABLE ELBELORAdressen ADD PostPLZ varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostStrasse varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostZusatz varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostLand varchar(255) NULL
+GO

@@ -32,6 +32,19 @@ namespace Renlarex.OfficeLine.Engine
         IntegerValue = Number,
         CurrencyValue = Price,
         DateTimeValue = Dates,
-        StringValue = Text
+        StringValue = Text,
+        // names of the pallet module (019)
+        RV_BOOL = Flag,
+        RV_BIT = Flag,
+        RV_LONG = Number,
+        RV_REAL = Price,
+        RV_DATE = Dates,
+        RV_TEXT = Text,
+        TypeShort = SmallNumber,
+        TypeUshort = Byte,
+        TypeInt = Number,
+        TypeMoney = Price,
+        TypeDate = Dates,
+        TypeText = Text
     }
 }

@@ -61,6 +61,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Handelsstuecklistenartikel = Handelstückliste,
         Verkaufsstueckliste = Handelstückliste,
         VertriebStuecklistenkopf = Handelstückliste,
-        NetDirektStueckliste = Handelstückliste
+        NetDirektStueckliste = Handelstückliste,
+        // names of the pallet module (019): the head line of a parts list; assembly lines and assembly on use
+        Stuecklistenkopf = Handelstückliste,
+        Baugruppe = Stueckliste,
+        Einsatzfallmontage = Stueckliste
     }
 }

@@ -29,5 +29,10 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short? Kategorie { get; set; }
         public DateTime? Erstkontakt { get; set; }
         public string PostOrt { get; set; }
+        // the rest of the postal address (019 takes it when its postcode or city is filled)
+        public string PostPLZ { get; set; }
+        public string PostStrasse { get; set; }
+        public string PostZusatz { get; set; }
+        public string PostLand { get; set; }
     }
 }
