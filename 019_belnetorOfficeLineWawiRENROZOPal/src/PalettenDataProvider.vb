@@ -2788,7 +2788,7 @@ Public Class PalettenDataProvider
                 If la.PlatzHandle = 0 Then
                     la.Kurzbezeichnung = "*"
                 Else
-                    la.Kurzbezeichnung = LagerHelper.GetLagerkennung(man, la.PlatzHandle)
+                    la.Kurzbezeichnung = Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, la.PlatzHandle)
                 End If
                 lagerplaetze.Add(la, la.Kurzbezeichnung)
 
@@ -2832,7 +2832,7 @@ Public Class PalettenDataProvider
                         Dim meldungFehler As String
                         meldungFehler = String.Format(Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, My.Resources.ErrRmMaNichtGenuegendMengeVerfuegbareNVE),
                                                       artikelnummer,
-                                                      LagerHelper.GetLagerkennung(man, lagerplatz.PlatzHandle),
+                                                      Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, lagerplatz.PlatzHandle),
                                                       lagerplatz.MengeBasis,
                                                       Math.Round(palPosReferences.MengeBasisReserved, ah.DezimalstellenBasis),
                                                       Math.Round((lagerplatz.MengeBasis - palPosReferences.MengeBasisReserved), ah.DezimalstellenBasis))
@@ -2983,7 +2983,7 @@ Public Class PalettenDataProvider
             If lagerpos1.PlatzHandle = 0 Then
                 lagerpos1.Kurzbezeichnung = "*"
             Else
-                lagerpos1.Kurzbezeichnung = LagerHelper.GetLagerkennung(man, lagerpos1.PlatzHandle)
+                lagerpos1.Kurzbezeichnung = Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, lagerpos1.PlatzHandle)
             End If
 
             rm.Lagerplaetze.Add(lagerpos1, lagerpos1.Kurzbezeichnung)

@@ -13,6 +13,16 @@ Public Class PalettenCollectionBase
     Protected Overrides Function GetKeyForItem(item As IPalette) As String
         Return item.CollectionKey
     End Function
+
+    ''' <summary>Files palette under its CollectionKey again after the key changed (019's PalettenManager).</summary>
+    Public Sub RefreshCollectionKey(ByVal palette As IPalette)
+        If Not Items.Contains(palette) Then Return
+        Dim all As New List(Of IPalette)(Items)
+        Clear()
+        For Each p As IPalette In all
+            Add(p)
+        Next
+    End Sub
 End Class
 
 Public Class PalettePositionenCollectionBase

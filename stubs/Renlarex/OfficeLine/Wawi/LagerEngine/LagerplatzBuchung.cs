@@ -62,7 +62,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         /// <summary>The batch entries the stock booking data service sent with the booking.</summary>
         public DataServiceLagerplatzbuchungTransfer DataServiceLagerplatzbuchungTransfer { get; set; } = new DataServiceLagerplatzbuchungTransfer();
         public AbbuchBestand AbbuchBestand { get; } = new AbbuchBestand();
-        public ParameterBag GarritixProperties { get; } = new ParameterBag();
+        public ParameterBag GarritixProperties { get; set; } = new ParameterBag();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
         public Renlarex.OfficeLine.Wawi.Basic.Message Message { get; set; }
 
