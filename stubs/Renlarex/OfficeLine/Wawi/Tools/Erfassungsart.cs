@@ -49,6 +49,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eingangslieferungen = Einkauf,
         Delivery = Verkauf,
         Receipt = Einkauf,
+        // name of the document import (121, as AwsArt): a purchase delivery
+        Einkaufslieferung = Einkauf,
         VKUeberlieferung = 4010,
         // additional costs (108): names of the purchase/sales capture and invoicing, none
         SA_Einkauf = Einkauf,
@@ -100,6 +102,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         ErfVonBeschaffung = Einkauf,
         Lieferant = Einkauf,
         PPS_Fertigungsauftrag = 4600,
+        // names of the MDE build engines (015): a purchase document, the invoicing capture
+        EinkaufBeleg = Einkauf,
+        Faktura = Rechnung,
         // names of the pallet module (019): sales/purchase area and goods issue/receipt books are the sales/purchase
         // captures; a parts-list line and a document as the object a pallet position refers to are kinds of their own
         VK_Bereich = Verkauf,
