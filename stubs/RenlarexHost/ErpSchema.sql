@@ -3371,3 +3371,12 @@ GO
 -- 018 (batch expiry from the material withdrawals) reads the batches under the ERP's view name
 CREATE VIEW KHKChargen AS SELECT * FROM ELBELORChargen
 GO
+-- 019 (pallets: address of a picking document): the rest of the postal address
+ALTER TABLE ELBELORAdressen ADD PostPLZ varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostStrasse varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostZusatz varchar(255) NULL
+GO
+ALTER TABLE ELBELORAdressen ADD PostLand varchar(255) NULL
+GO

@@ -47,6 +47,19 @@ namespace Renlarex.OfficeLine.Engine
         Zahl = SmallNumber,
         LogischerWert = Flag,
         IdNr = Number,
-        Dezimalzahl = Price
+        Dezimalzahl = Price,
+        // names of the pallet module (019)
+        RV_BOOL = Flag,
+        RV_BIT = Flag,
+        RV_LONG = Number,
+        RV_REAL = Price,
+        RV_DATE = Dates,
+        RV_TEXT = Text,
+        TypeShort = SmallNumber,
+        TypeUshort = Byte,
+        TypeInt = Number,
+        TypeMoney = Price,
+        TypeDate = Dates,
+        TypeText = Text
     }
 }

@@ -104,6 +104,14 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         PPS_Fertigungsauftrag = 4600,
         // names of the MDE build engines (015): a purchase document, the invoicing capture
         EinkaufBeleg = Einkauf,
-        Faktura = Rechnung
+        Faktura = Rechnung,
+        // names of the pallet module (019): sales/purchase area and goods issue/receipt books are the sales/purchase
+        // captures; a parts-list line and a document as the object a pallet position refers to are kinds of their own
+        VK_Bereich = Verkauf,
+        EK_Bereich = Einkauf,
+        Warenausgangsbuch = Verkauf,
+        Wareneingangsbuch = Einkauf,
+        Stueckliste = 4700,
+        Beleg = 4800
     }
 }

@@ -1,0 +1,30 @@
+' The positions of one pallet (defined by no folder; 019 names it): 129's PalettePositionenCollectionBase with the
+' pallet they belong to.
+Imports belnetor.OfficeLine.Integration.Paletten
+Public Class PalettePositionenCollection
+    Inherits PalettePositionenCollectionBase
+
+    Private ReadOnly _parent As Palette
+
+    Public Sub New(ByVal parent As Palette)
+        _parent = parent
+    End Sub
+
+    Public ReadOnly Property Parent As Palette
+        Get
+            Return _parent
+        End Get
+    End Property
+
+    ''' <summary>The highest StID of the positions (0 when there is none).</summary>
+    Public ReadOnly Property MaxStID As Integer
+        Get
+            Dim max As Integer = 0
+            For Each p As IPalettePosition In Me
+                If p.StID > max Then max = p.StID
+            Next
+            Return max
+        End Get
+    End Property
+
+End Class
