@@ -200,6 +200,13 @@ Public Class abaEnum
         ''' </summary>
         Stunden = 2
 
+        ' further names of 182 (COM face)
+        Length = Anzahl
+        modusAnzahl = Anzahl
+        Timespan = Tage
+        modusTage = Tage
+        modusStunden = Stunden
+
     End Enum
 
 #End Region
@@ -227,6 +234,14 @@ Public Class abaEnum
         ''' Pflichtwert in Toleranzgrenzen
         ''' </summary>
         PflichtwertInToleranz = 2
+
+        ' further names of 182 (COM face)
+        NotSet = KeinPflichtwert
+        modusKeinPflichtwert = KeinPflichtwert
+        Mandatory = Pflichtwert
+        modusPflichtwert = Pflichtwert
+        InTolerance = PflichtwertInToleranz
+        modusInToleranz = PflichtwertInToleranz
     End Enum
 
 #Region "Enumeration für die Berechnung von Margen"

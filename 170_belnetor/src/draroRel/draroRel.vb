@@ -11,6 +11,14 @@ Namespace draroRel
         PalettenEti = 0
         ChargenEti = 1
     End Enum
+    ' the release states 182's batch classes hand to COM clients, numbered as 011's abaFREIGABE_STATUS
+    Public Enum abaFREIGABE_STATUS As Short
+        UNBEKANNT = 0
+        GESPERRT = 1
+        UNBEPROBT = 2
+        FREIGEGEBEN = 3
+        SONDERFREIGABE = 4
+    End Enum
 
     Public Interface _abaEnum
         ReadOnly Property VAR_PROD_KEINE_PPS() As String
