@@ -23,6 +23,9 @@ namespace Renlarex.Core.MultiUser
         /// <summary>Exclusive; a second holder fails at once.</summary>
         ExclusiveWithoutWait = 6,
         WriteExclusive = Exclusive,
+        // names of the MDE release (015): the document lock that fails at once, the lock of a log job being archived
+        ExclusiveNoWait = ExclusiveWithoutWait,
+        LOCK_MODE_ARCHIVE = Exclusive,
         // the name the batch XML jobs (051) use
         Standard = Lock
     }
@@ -77,12 +80,18 @@ namespace Renlarex.Core.MultiUser
             _database = database;
             ConnectionId = connectionId;
             UserName = userName;
-            Parameters = new Dictionary<string, object>();
+            Parameters = new MultiUserParameters();
         }
 
         public int ConnectionId { get; }
         public string UserName { get; }
-        public Dictionary<string, object> Parameters { get; }
+        public MultiUserParameters Parameters { get; }
+
+        /// <summary>The parameters of the service; ServerName is the machine the service runs on (015, 121).</summary>
+        public class MultiUserParameters : Dictionary<string, object>
+        {
+            public string ServerName => Environment.MachineName;
+        }
 
         public Semaphore AquireSemaphore(string name, SemaphoreLockMode mode) => AquireSemaphore(name, string.Empty, mode);
 

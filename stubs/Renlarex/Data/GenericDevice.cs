@@ -77,6 +77,9 @@ namespace Renlarex.OfficeLine.Data
         }
 
         public string DatabaseFile { get; }
+        /// <summary>Where the device's data come from (015 reads the database name): the company file's name.</summary>
+        public DeviceSourceConfiguration SourceConfiguration => new DeviceSourceConfiguration { DatabaseName = System.IO.Path.GetFileNameWithoutExtension(DatabaseFile ?? string.Empty) };
+        public class DeviceSourceConfiguration { public string DatabaseName { get; set; } }
         public string UserName { get; }
         public GenericConnection GenericConnection { get; }
         public ConnectionAdoNet ConnectionAdoNet { get; }
@@ -355,6 +358,9 @@ namespace Renlarex.OfficeLine.Data
         public bool GetDBBoolean(string name) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(V(name));
         public DateTime? GetNullableDateTime(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (DateTime?)null : Renlarex.Core.Tools.ConversionHelper.ToDateTime(v); }
         public decimal? GetNullableDecimal(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (decimal?)null : Renlarex.Core.Tools.ConversionHelper.ToDecimal(v); }
+        public long GetInt64(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt64(V(name));
+        public int? GetNullableInt32(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (int?)null : Renlarex.Core.Tools.ConversionHelper.ToInt32(v); }
+        public bool? GetNullableDBBoolean(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (bool?)null : Renlarex.Core.Tools.ConversionHelper.ToBoolean(v); }
         public object this[int i] => _r[i];
         public object this[string name] => _r[name];
         public int Depth => _r.Depth;
@@ -417,6 +423,8 @@ namespace Renlarex.OfficeLine.Data
         public bool RowExists(string field, string table, string where) => _conn.NewCommand(Sql(field, table, where)).ExecuteScalar() != null;
 
         public int RowCount(string table, string where) => RowCount("*", table, where);
+        /// <summary>All rows of the table (015 counts its colours).</summary>
+        public int RowCount(string table) => RowCount("*", table, string.Empty);
         public int RowCount(string field, string table, string where)
         {
             var sb = new StringBuilder("SELECT COUNT(").Append(string.IsNullOrWhiteSpace(field) ? "*" : field).Append(") FROM ").Append(table);

@@ -177,6 +177,15 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string VKGrundpreisMengeneinheit { get; set; } = string.Empty;
         public decimal VKMengeBasisGrundpreis { get; set; }
         public decimal VKUmrechnungsfaktorGrundpreisME { get; set; }
+        // called by the MDE build engines (015): the supplier's confirmed date, the quantity before a change, reserved
+        public DateTime EKBestaetigterTermin { get; set; }
+        public decimal MengeAlt { get; set; }
+        public bool VKIstReserviert { get; set; }
+        /// <summary>A copy of the parts list (015 keeps it over Calculate).</summary>
+        public BelegStuecklisteCollection CloneStueckliste() => CloneDataStuecklisteToStueckliste(Stueckliste);
+        /// <summary>The parts-list element's base quantity for <paramref name="mengeBasis"/> of this position: × its factor.</summary>
+        public void CalculateStuecklistenelement(decimal mengeBasis, BelegStueckliste element, bool mitUnterstueckliste)
+            => element.MengeBasis = mengeBasis * element.MengeFaktor;
         // frame contracts (RahmenvertragsHelper of 013)
         public decimal MengeBasisLoad { get; set; }
         public PosMerkmalTemp PosMerkmalTemp { get; set; }
@@ -266,7 +275,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         }
 
         /// <summary>Base quantity from Menge.</summary>
-        public void RefreshBasismenge(bool runden, int modus = 0) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
+        public void RefreshBasismenge(bool runden = true, int modus = 0) => MengeBasis = Math.Round(Menge * Faktor(), MengeBasisNks);
 
         /// <summary>Menge from the base quantity.</summary>
         public void RefreshMenge(bool runden, int modus = 0) => Menge = Math.Round(MengeBasis / Faktor(), MengeHandelNks);
