@@ -451,7 +451,7 @@ Public Class ArtikelHelperOL
 
     End Function
 
-    Public Function GetMengeBasis(ByVal menge As Decimal, ByVal mengeart As Renlarex.OfficeLine.Engine.ArtikelMengenart) As Decimal
+    Public Function GetMengeBasis(ByVal menge As Decimal, Optional ByVal mengeart As Renlarex.OfficeLine.Engine.ArtikelMengenart = Engine.ArtikelMengenart.LagerMengeneinheit) As Decimal
         Dim mengeTMP As Decimal
 
         If mengeart = Engine.ArtikelMengenart.Basismengeneinheit Then

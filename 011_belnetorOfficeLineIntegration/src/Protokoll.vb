@@ -422,4 +422,6 @@ Public Enum OnlineKommissionierungModus
     None = 0
     ReineKommissionierung = 1
     KommissionierungInklVolleVE = 2
+    ' name of 015
+    Keine = None
 End Enum

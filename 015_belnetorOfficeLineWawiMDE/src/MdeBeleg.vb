@@ -2087,7 +2087,7 @@ Public Class MdeBeleg
         Dim anzahl As Integer = MdePositionenAll.Count
 
         If Not LadungstraegerContainer Is Nothing Then
-            anzahl += LadungstraegerContainer.GetLadungstraegerCol(_man).Count
+            anzahl += LadungstraegerContainer.GetLadungstraegerCol(_man, belnetor.OfficeLine.Integration.Paletten.PalettenEnum.AbfLadungstraegerVerursacher.Auto).Count
             anzahl += LadungstraegerContainer.GetLadungstraegerCol(_man, belnetor.OfficeLine.Integration.Paletten.PalettenEnum.AbfLadungstraegerVerursacher.Mde).Count
             anzahl += LadungstraegerContainer.GetLadungstraegerCol(_man, belnetor.OfficeLine.Integration.Paletten.PalettenEnum.AbfLadungstraegerVerursacher.MdeAb).Count
         End If

@@ -41,7 +41,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
         Try
             mdeHlp = New MdeBelegHelper()
             mdeHlp.Initialize(man, mdeSammelbeleg,
-                          blnSammelbelegBehandlung:=True)
+                          silentMode:=True)
 
             ' References with a blank type or a negative document ID are skipped. Positions that
             ' carry only such references end up in no split document.

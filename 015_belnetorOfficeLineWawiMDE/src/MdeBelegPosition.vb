@@ -1827,7 +1827,7 @@ Partial Public Class MdeBelegPosition
     ''' <param name="sourcePosition">Kopiervorlage</param>
     ''' <param name="deepCopy">True, wenn tiefe Kopie erzeugt werden soll. (Mengen, Seriennummern und Chargen)</param>
     ''' <param name="onlyInfos">true, wenn nur Infos der Position(Preise etc.) kopiert werden sollen. verweise auf die Artikelposition, sowie die Position selbst bleiben bestehen</param>
-    Public Sub CopyValues(ByVal sourcePosition As MdeBelegPosition, ByVal deepCopy As Boolean, ByVal onlyInfos As Boolean)
+    Public Sub CopyValues(ByVal sourcePosition As MdeBelegPosition, Optional ByVal deepCopy As Boolean = False, Optional ByVal onlyInfos As Boolean = False)
         Dim i As Integer
         Dim sourceAttribute As UserDefinedField
         Dim sourceMengenRef As MdePositionReferenz

@@ -571,7 +571,7 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
 
             If Not saveError AndAlso Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus <> MdeEnum.MdeOnlineProduktionModus.None Then
                 Try
-                    Me.MdeOnlineProduktionItemDataProvider.Save(Me.Man, Me.MdeBelegHelper.MdeOnlineProduktionCollection)
+                    MdeOnlineProduktionItemDataProvider.Save(Me.Man, Me.MdeBelegHelper.MdeOnlineProduktionCollection)
                 Catch ex As Exception
                     saveError = True
                     Tools.LogError(ex, Me.Errors)

@@ -1069,7 +1069,7 @@ Public Class MdePositionReferenz
     ''' With onlyInfos the key and RowGuid of this object are kept and only data fields are taken
     ''' over. An empty RowGuid in the source never overwrites this one.
     ''' </summary>
-    Public Sub CopyValues(ByVal sourcePosRef As MdePositionReferenz, ByVal deepCopy As Boolean, ByVal onlyInfos As Boolean)
+    Public Sub CopyValues(ByVal sourcePosRef As MdePositionReferenz, Optional ByVal deepCopy As Boolean = False, Optional ByVal onlyInfos As Boolean = False)
         Try
             If (sourcePosRef Is Nothing) Then
                 Return

@@ -51,9 +51,10 @@ namespace belnetor.Sage100.Integration.Lager
         /// </summary>
         /// <param name="chargen"></param>
         /// <param name="mergeWith"></param>
-        public static void Merge(this ChargenEintragCollection chargen, ChargenEintragCollection mergeWith)
+        public static ChargenEintragCollection Merge(this ChargenEintragCollection chargen, ChargenEintragCollection mergeWith)
         {
             mergeWith.ForEach(c => Merge(chargen, c));
+            return chargen;
         }
         /// <summary>
         /// Überprüft ob chargen derselben Chargen enthält wie equalTo

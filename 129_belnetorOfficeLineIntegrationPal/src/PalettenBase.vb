@@ -73,6 +73,19 @@ Public Class PalettenEnum
 
     ''' <summary>Stock effect of a pallet booking.</summary>
     Public Enum PalLagerWirkung
+        ' names of 015: Vk/We the outgoing/incoming effect, KeinLagerPflicht/PalLagerWirkungKeine further names of Keine;
+        ' the others own kinds (distinct: 015 switches on UseCONFIGATABACUS/CREATEDEFAULT and on LpNo/LpYes)
+        Vk = 2
+        We = 1
+        KeinLagerPflicht = 0
+        PalLagerWirkungKeine = 0
+        UseCONFIGATABACUS = 10
+        CREATEDEFAULT = 11
+        PalLagerWirkungLpNo = 12
+        PalLagerWirkungLpYes = 13
+        UnknownWirkung = 14
+        PalLW_Palette = 15
+        LagerBuchen = 16
         Keine = 0
         Zugang = 1
         Abgang = 2
@@ -93,6 +106,10 @@ Public Class PalettenEnum
 
     ''' <summary>Who caused a load carrier movement.</summary>
     Public Enum AbfLadungstraegerVerursacher
+        ' names of 015: MDE-recorded carriers in and out; Undefiniert the automatic ones
+        Mde = 1
+        MdeAb = 2
+        Undefiniert = 0
         Auto = 0
         Lieferant = 1
         Ruecklieferung = 2

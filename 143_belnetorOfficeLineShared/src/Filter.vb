@@ -122,6 +122,11 @@ Public Class Filter
         FilterTypeCur = 6
         FilterTypeDate = 7
         FilterTypeString = 8
+        ' names of 015
+        Datum = FilterTypeDate
+        [Decimal] = FilterTypeCur
+        [Short] = FilterTypeInt
+        [Integer] = FilterTypeLng
     End Enum
 
     Public Sub New()

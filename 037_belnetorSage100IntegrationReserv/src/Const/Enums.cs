@@ -69,7 +69,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Const
 			Temporaer = KeineAberUebernahmeAusRefBeleg,
 			KommitWirkung = Negativ,
 			// name of the MDE pallets (078): a reservation the disposition counts
-			InDisposition = Positiv
+			InDisposition = Positiv,
+			// name of the MDE production reservations (015): a reservation without binding stock effect
+			Frei = Keine
 		}
 
         public enum SecurityApps : int
