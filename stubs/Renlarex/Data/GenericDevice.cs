@@ -165,7 +165,7 @@ namespace Renlarex.OfficeLine.Data
         bool Contains(string name);
     }
 
-    public class GenericConnection : IDisposable
+    public class GenericConnection : IDisposable, IGenericConnection
     {
         private DbTransaction _transaction;
         private int _level;

@@ -51,6 +51,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public Dictionary<string, object> UserDefinedPropertiesChanged { get; } = new Dictionary<string, object>();
 
         public void set_UserDefinedProperty(string name, object value) => UserDefinedPropertiesChanged[name] = value;
+        /// <summary>UserDefinedProperty(name) (015): the value of a user field set on the position, null when none is set.</summary>
+        public object UserDefinedProperty(string name) => UserDefinedPropertiesChanged.TryGetValue(name, out var v) ? v : null;
+        /// <summary>The factor of the stock unit (015's name of Umrechnungsfaktor).</summary>
+        public decimal UmrechnungsfaktorLME { get => Umrechnungsfaktor; set => Umrechnungsfaktor = value; }
 
         public int BelegHandle { get; set; }
         public int BelegPositionsHandle { get; set; }

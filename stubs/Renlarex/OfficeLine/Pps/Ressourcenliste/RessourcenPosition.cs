@@ -27,6 +27,7 @@ namespace Renlarex.OfficeLine.Pps.Ressourcenliste
 
         /// <summary>UserDefinedProperty(name) (VB): the value of a user field of the line.</summary>
         public object get_UserDefinedProperty(string name) => UserProperties[name]?.Value;
+        public object UserDefinedProperty(string name) => get_UserDefinedProperty(name);
 
         internal static RessourcenPosition Read(IGenericReader r)
         {
