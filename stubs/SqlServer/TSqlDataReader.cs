@@ -55,8 +55,9 @@ namespace SqlServerStandIn
             if (type == typeof(DateTime))
             {
                 if (value is string s) return DateTime.Parse(s, ci, DateTimeStyles.AllowWhiteSpaces);
-                if (value is double dbl) return DateTime.FromOADate(dbl);
-                if (value is long l) return DateTime.FromOADate(l);
+                // a number in a datetime column counts days from 1900-01-01 (OLE dates count from 1899-12-30)
+                if (value is double dbl) return DateTime.FromOADate(dbl + 2);
+                if (value is long l) return DateTime.FromOADate(l + 2);
             }
             if (type == typeof(Guid))
             {
