@@ -34,4 +34,31 @@ Public Enum TrackingEventType As Int16
     ImportPalette = Import
     ' the name the document import (121) gives the MDE documents it creates
     MobileBeleg = Mde
+    ' names of 019 (pallets): the document, stock, feedback and pallet events under the kind they belong to;
+    ' ArbeitsbelegVK/EK, Lager/Packmittel and PPS stay distinct (BehaviourConfigurationDataProvider switches on them)
+    ArbeitsbelegVK = VKBeleg
+    ArbeitsbelegEK = EKBeleg
+    AusgangsBeleg = VKBeleg
+    EingangsBeleg = EKBeleg
+    Wareneingang = EKBeleg
+    VorkommissionierungErstellung = VKBeleg
+    belnetorVerkaufBeleg = VKBeleg
+    belnetorBeleg = EKBeleg
+    Packmittel = Lager
+    LgrGo = Lager
+    Abg = Lager
+    Lagerbuchung = Lager
+    LagerplatzBuchung = Lager
+    LagerbuchungArtikelsuche = Lager
+    belnetorLagerbuchung = Lager
+    PPS = Produktion
+    Zeiterfassung = Produktion
+    belnetorArbeitsgangRückmeldung = Produktion
+    belnetorKoreserviering = Kommissionierung
+    PalettenImport = Import
+    Korrektur = Manuell
+    Modify = Custom
+    Intermandanten = CreateIntermandanten
+    PalletteErstellt = Create
+    PalletteAufgeloest = VerbundLoeschen
 End Enum

@@ -67,6 +67,22 @@ Public Class abaEnum
         Automatik = UNBEKANNT
         AutomatikGesperrt = UNBEPROBT
         CHARGE_VERSCHROTTET_ZW_REJ = 5
+        ''' <summary>Names of 019 (pallets); the two Nachgefordert states stay distinct (Palette.FreigabeStatus
+        ''' compares them with the others).</summary>
+        abaFreigabe_Unbekannt = UNBEKANNT
+        abaFreigabe_Ja = FREIGEGEBEN
+        abaFreigabe_Nein = GESPERRT
+        Neu = UNBEKANNT
+        None = UNBEKANNT
+        NOT_SPECIFIED = UNBEKANNT
+        NOT_FREIGOEGEBEN = GESPERRT
+        Freigabe = FREIGEGEBEN
+        FREIGABE_FREIGEGEBEN = FREIGEGEBEN
+        Sperrung = GESPERRT
+        FREIGABE_GESPERRT_GRUND = GESPERRT
+        FREIGABE_GESPERRT_MANUELL = GESPERRT
+        NachgefordertAngefordert = 6
+        NachgefordertFreigegeben = 7
     End Enum
 
     ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name,
@@ -81,6 +97,14 @@ Public Class abaEnum
         Charge_CreateItem_ChargeSaved = 7
         CommonChargenEvaluation_ = 8
         RVB_ChargenMHDErmittlung = 9
+        ' names of 019 (the host numbers, GarritixListId)
+        PaletteV2Pos = 247
+        PalettenPrint = 248
+        PalettenPrintPre = 249
+        RueckverfolgbarkeitAfterGenerateKommVorgang = 286
+        RueckverfolgbarkeitAfterSavePalettenManager = 287
+        RueckverfolgbarkeitBeforeDirectExecuteBeleg = 288
+        RueckverfolgbarkeitBeforeSaveBelege = 289
     End Enum
 
     ''' <summary>Which weight of a pallet a value is.</summary>
