@@ -165,12 +165,12 @@ Partial Public Class SqlPaletten
     Return sb.ToString()
   End Function
 
-  Public Shared Function LadungstraegerSelect(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal palette As Palette, ByVal belegposition As BelegPosition, ByVal typ As Ladungstraegertyp) As String
+  Public Shared Function LadungstraegerSelect(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal palette As Palette, ByVal belegposition As BelegPosition, ByVal typ As Ladungstraegertyp) As Renlarex.OfficeLine.Data.IGenericCommand
     ' An ordinary position passes 0 as the parts-list id.
     Return LadungstraegerSelect(man, palette, belegposition.Parent.Handle, belegposition.Handle, 0, belegposition.Erfassungsart, typ)
   End Function
 
-  Public Shared Function LadungstraegerSelect(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal palette As Palette, ByVal stueckliste As BelegStueckliste, ByVal typ As Ladungstraegertyp) As String
+  Public Shared Function LadungstraegerSelect(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal palette As Palette, ByVal stueckliste As BelegStueckliste, ByVal typ As Ladungstraegertyp) As Renlarex.OfficeLine.Data.IGenericCommand
     Return LadungstraegerSelect(man, palette, stueckliste.Parent.Parent.Handle, stueckliste.PositionsHandle, stueckliste.Handle, stueckliste.Erfassungsart, typ)
   End Function
 
