@@ -380,6 +380,17 @@ Partial Public Class KomBelegManager
         add2Mischpalette(komPos, Nothing)
     End Sub
 
+    ' The position's target on the mixed pallet (what trackResultPalette and the save read), with the picked quantity;
+    ' the pallet's release state follows the batches and the source pallet.
+    Private Sub add2Mischpalette(komPos As KomBelegPosition, sourcePalPos As PalettePosition)
+        Dim zielPos As PalettePosition = _komBeleg.ResultPalette.AddPosition(0)
+        zielPos.Artikelnummer = komPos.Artikelnummer
+        zielPos.AuspraegungID = komPos.AuspraegungID
+        zielPos.SetMenge(komPos.ToLagerPosition, komPos.Collis)
+        komPos.ZielPalettePosition = zielPos
+        updateFreigabeStatus(komPos, sourcePalPos)
+    End Sub
+
     ''' <summary>
     ''' Nothing starts a new mixed palette with its own KomBeleg. An existing palette reuses the
     ''' KomBeleg already keyed by its CollectionKey, so repeated calls for the same palette collect

@@ -1841,7 +1841,7 @@ Public Class PalettenManager
                     End If
 
                     If rueckmeldungId > 0 Then
-                        Dim evtSendMessage = New MessageBoxEventArgs(MessageId.Target_PraeInventur, pal.Versandeinheit)
+                        Dim evtSendMessage = New Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs(MessageId.Target_PraeInventur, pal.Versandeinheit)
                         ' Result is preset to vbYes, so without a handler that changes it the
                         ' answer is yes.
                         evtSendMessage.Result = vbYes
@@ -1855,7 +1855,7 @@ Public Class PalettenManager
                 ' chosen.
                 If Not sendMessages Then
                     'Berstandsfrage stellen 
-                    Dim evtInBestand As New MessageBoxEventArgs(MessageId.Echt_Paletten_Abgang, pal.Versandeinheit + " in Lager '" + LagerIntegration.Lagerplatz2Lagerkennung(man, pal.LagerplatzID) + "'")
+                    Dim evtInBestand As New Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs(MessageId.Echt_Paletten_Abgang, pal.Versandeinheit + " in Lager '" + LagerIntegration.Lagerplatz2Lagerkennung(man, pal.LagerplatzID) + "'")
                     evtInBestand.Result = vbYes
                     Me.OnMessageBox(evtInBestand)
                     cancel = evtInBestand.Result = vbYes
