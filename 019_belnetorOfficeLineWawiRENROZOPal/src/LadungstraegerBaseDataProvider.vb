@@ -15,7 +15,7 @@ Public Class LadungstraegerBaseDataProvider
         End If
         '  neu ab ver2340:
         'serchen nach der spalte in der db (Cyreren kann mehrere mandanten machen aber es ist nicht immmer der selbe, drum suchen wir in der aktuellen mandantendb, ob es die spalte "USER_CyrerenPalette" gibt. ansonst FALSE
-        If Not belnetor.Shared.Data.Data.DataSchemaHelper.ColumnExists(belnetor.Sage100.Integration.Data.MandantExtensions.RealConnection(mandant.MainDevice), belnetor.Sage100.Integration.Data.MandantExtensions.RealTransaction(mandant.MainDevice), "ELBELORPpsFaBelege", "USER_CyrerenPalette") Then
+        If Not belnetor.Shared.Data.Data.DataSchemaHelper.ColumnExists(belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealConnection(mandant.MainDevice), belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealTransaction(mandant.MainDevice), "ELBELORPpsFaBelege", "USER_CyrerenPalette") Then
             Exit Sub
         End If
 

@@ -340,6 +340,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short ChargenPflicht { get; set; }
         public string Entnahmeverfahren { get; set; } = string.Empty;
         public Renlarex.OfficeLine.Wawi.Tools.Erfassungsart Erfassungsart { get; set; }
+        /// <summary>The position kinds under the numbers of Erfassungsart (019: BelPosStId for Artikel, the EK tables for Einkauf).</summary>
+        public enum Erfassungsarten
+        {
+            Artikel = 4000,
+            Einkauf = 4100,
+        }
         public string Kostenstelle { get; set; } = string.Empty;
         public string Kostentraeger { get; set; } = string.Empty;
         public bool HatChargenPflicht { get; set; }
