@@ -232,6 +232,13 @@ Partial Public Class Ladungstraeger
     End Property
 
 
+    ' The key the collection holds the carrier under: its kind and Kennzeichen (the two Typ and Kennzeichen set).
+    Private ReadOnly Property newCollectionKey As String
+        Get
+            Return String.Format("{0}:{1}", CInt(_typ), _kennzeichen)
+        End Get
+    End Property
+
     Public Property CollectionKey As String Implements ILadungstraeger.CollectionKey
         Get
             Return Me._collectionKey
