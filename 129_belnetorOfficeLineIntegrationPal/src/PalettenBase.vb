@@ -148,6 +148,14 @@ Public Class PalettenEnum
         KeineBuchung = Keine
         kein = Keine
         nichts = Keine
+        ' names of 019: booking in and taking out of the inventory, the moved pallet (distinct from abgang/ausTerminal in
+        ' PalettenManagerLager); pallet into another quantity, manual correction kept/not kept consistent are kinds of their own
+        ZugangEinbuchen = Zugang
+        EntnahmeAbbuchen = Abgang
+        pal = Umbuchung
+        palInAndereMenge = 9
+        Konsistent = 10
+        Unkonsistent = 11
     End Enum
 
     ''' <summary>Whether a booking checks that the pallet is in stock (abaPalBehaviour.PruefPalInBest; values as 026's PalettenBestandCheck).</summary>
@@ -186,6 +194,9 @@ Public Class PalettenEnum
         ' names of 019: per carton (of the pallet) and per carton layer
         ProKarton = AnzahlProPalette
         ProKartonLage = AnzahlProLage
+        ' names of 019: every X layers (a new separator starts with factor 1), and the cleared carrier's unset mode
+        JedeX = AnzahlProLage
+        NotSet = -1
     End Enum
 
     ''' <summary>Who caused a load carrier movement.</summary>
@@ -197,6 +208,9 @@ Public Class PalettenEnum
         Lief = Lieferant
         Rueck = Ruecklieferung
         Rueckgabe = Ruecklieferung
+        Automatik = Auto
+        Manuell_Lieferant = Lieferant
+        Manuell_Rueckmeldung = Ruecklieferung
     End Enum
 
 End Class
