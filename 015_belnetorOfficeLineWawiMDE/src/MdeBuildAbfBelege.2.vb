@@ -426,7 +426,7 @@ Partial Public Class MdeBuildAbfBelege
 
         If Not pos Is Nothing Then
             'jede Komponente bekommt jeweils die Lagerposition
-            If pos.Stuecklistentyp = aoHandelsstueckliste And mdePos.StuecklistenTyp = MdeEnum.MdeStuecklistenTypen.MdeStuecklistenTypKeineStueckliste Then
+            If pos.Stuecklistentyp = Stuecklistentyp.Handelsstueckliste And mdePos.StuecklistenTyp = MdeEnum.MdeStuecklistenTypen.MdeStuecklistenTypKeineStueckliste Then
                 For Each stecklistenPos As BelegStueckliste In pos.Stueckliste
                     SetHandelsstuecklistenLagerplatzID(mdePos, posMain, stueck, stecklistenPos, pos, mdePosRef)
                 Next
@@ -509,7 +509,7 @@ Partial Public Class MdeBuildAbfBelege
             Throw New NotSupportedException("Lagerplatzzuordnung für Handelstücklisten wird nicht unterstützt.")
         End If
 
-        If posStueck.Stuecklistentyp = aoHandelsstueckliste Then
+        If posStueck.Stuecklistentyp = Stuecklistentyp.Handelsstueckliste Then
             For Each x As BelegStueckliste In posStueck.Stuecklisten
                 SetHandelsstuecklistenLagerplatzID(mdePos, posMain, stueck, x, pos, mdePosRef)
             Next

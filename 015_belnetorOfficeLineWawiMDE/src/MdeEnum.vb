@@ -455,6 +455,8 @@ Public Class MdeEnum
 		MDE_SAVE_MODE_STANDARD
 		MDE_SAVE_MODE_ARCHIVE
 		MDE_SAVE_MODE_HISTORY 'FMOL-3706
+		' name of the document import (121)
+		NORMAL = MDE_SAVE_MODE_STANDARD
 	End Enum
 
 #End Region
@@ -802,6 +804,8 @@ Public Class MdeEnum
 		SECURITY_APP_LADUNGSTRAEGER = 66
 		SECURITY_APP_VERLEIHUNG = 8
 		SECURITY_APP_SERIENNUMMERN = 92
+		' the blocked-stock app of MdeBasicFunctions (015); number chosen free of the others
+		SECURITY_APP_MDE_SPERRLAGER = 93
 		' name of MdeBuildInventur (015)
 		Inventur = SECURITY_APP_MDE_INV
 	End Enum
@@ -891,6 +895,11 @@ Public Class MdeEnum
 
 #Region "FMOL-78238 Ressourcenliste"
 	''' <remarks>FMOL-78238</remarks>
+	''' <summary>Resolving of an MDE position's parts list (MdeBuildKomm): a position without parts list is not resolved.</summary>
+	Public Enum aoMdePosAuflStueckStueckliste
+		NichtAufloesen = MdeStuecklistenTypen.MdeStuecklistenTypKeineStueckliste
+	End Enum
+
 	Public Enum MdeStuecklistenTypen
 		MdeStuecklistenTypKeineStueckliste = 0
 		MdeStuecklistenTypProduktion = 1
@@ -957,6 +966,14 @@ Public Class MdeEnum
 	End Enum
 #End Region
 
+	''' <summary>Check of a pallet reported by production against stock (MdeBelegart.MdePruefModePalInBest): none, error
+	''' when already in stock, warning when already in stock.</summary>
+	Public Enum MdePruefModePalInBest
+		varanPruefungKeine = 0
+		varanPruefungObbdNichtImBestd = 1
+		varanPruefungObbdImBestd = 2
+	End Enum
+
 #Region "Positionstypen"
 	''' <summary>
 	''' The document position types use 0 to 6. Types specific to capture start at 1000, and -99
@@ -974,6 +991,8 @@ Public Class MdeEnum
 		MdePositionsTypPalette = 1000
 		MdePositionsTypKommissionierungStart = 1001
 		MdePositionsTypKommissionierungEnde = 1002
+		' name of the document import (121): a goods line
+		ALI_KZ_WARENPOS = MdePositionsTypArtikel
 	End Enum
 #End Region
 

@@ -49,6 +49,12 @@ namespace Renlarex.OfficeLine.Data.Entities
         HandelsEinheit = Handelsmengenart,
         VerpackungsEinheit = Verpackungsmengenart,
         // the stock unit, as the availability handler (102) asks for the stock (batch) manager
-        Bestand = Lagermengenart
+        Bestand = Lagermengenart,
+        // old interop names of the MDE release (015): price (sales), packing and stock unit; the special kind is the
+        // unit the quantity is counted in without conversion (base)
+        aoPreisME = Handelsmengenart,
+        aoUmPackME = Verpackungsmengenart,
+        aoLagerME = Lagermengenart,
+        aoSonderMEart = Basismengenart
     }
 }

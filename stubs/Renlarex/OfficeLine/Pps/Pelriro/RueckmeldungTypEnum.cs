@@ -18,6 +18,8 @@ namespace Renlarex.OfficeLine.Pps.Pelriro
         Fertigungsmeldung = 6,
         Fertigmeldung = 6,
         Verschnitt = 7,
-        Notiz = 9
+        Notiz = 9,
+        // name of the MDE release (015): a material issue
+        Abgang = Artikelentnahme
     }
 }

@@ -283,6 +283,9 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Menge of the position's quantity kind for a base quantity.</summary>
         public decimal get_MengeMitMengenart(decimal mengeBasis, short nks) => Math.Round(mengeBasis / Faktor(), nks);
 
+        /// <summary>Menge of the position's quantity kind for a base quantity, rounded to its decimals when asked (015).</summary>
+        public decimal MengeMitMengenart(decimal mengeBasis, ArtikelMengenart mengenart, bool runden) => runden ? Math.Round(mengeBasis / Faktor(), MengeHandelNks) : mengeBasis / Faktor();
+
         public void Calculate()
         {
             RabattBetrag = Math.Round(Menge * Einzelpreis * Rabatt / 100m, 2);

@@ -112,6 +112,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Warenausgangsbuch = Verkauf,
         Wareneingangsbuch = Einkauf,
         Stueckliste = 4700,
-        Beleg = 4800
+        Beleg = 4800,
+        // old interop name of the MDE release (015): a sales delivery note (abfAuftrag is AbfAuftrag)
+        abfLieferschein = Verkauf
     }
 }
