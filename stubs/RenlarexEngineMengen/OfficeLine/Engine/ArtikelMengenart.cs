@@ -49,6 +49,10 @@ namespace Renlarex.OfficeLine.Engine
         LMEmengenart = LagerMengeneinheit,
         Lagerbewegung = LagerMengeneinheit,
         VKmengenart = VerpackungsMengeneinheit,
-        VPmengenart = VerpackungsMengeneinheitVK
+        VPmengenart = VerpackungsMengeneinheitVK,
+        // names of the MDE release (015): the sales packing unit (its quantity keeps the sales decimals); the stock unit
+        // counted with the stock decimals, a kind of its own beside the stock unit
+        VKBasis = VerpackungsMengeneinheitVK,
+        Lagermengeneinheit_nachkommastelllen = 4
     }
 }
