@@ -65,6 +65,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // names of the pallet module (019): the head line of a parts list; assembly lines and assembly on use
         Stuecklistenkopf = Handelstückliste,
         Baugruppe = Stueckliste,
-        Einsatzfallmontage = Stueckliste
+        Einsatzfallmontage = Stueckliste,
+        // name of the MDE sales converter (015): the production bill of materials
+        Fertigungsstuecklist = Stueckliste
     }
 }
