@@ -18,6 +18,7 @@ Partial Public Class PalettePosition
     Private _gewichtVKBrutto As Decimal
     Private _gewichtVKNetto As Decimal
     Private _gewichtVPBrutto As Decimal
+    Private _guid As String
     Private _gewichtVPNetto As Decimal
     Private _man As Renlarex.OfficeLine.Engine.Mandant
     Private _mehAndelseinheit As String

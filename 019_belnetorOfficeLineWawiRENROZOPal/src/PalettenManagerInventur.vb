@@ -29,6 +29,9 @@ Public Class PalettenManagerInventur
         End Get
     End Property
 
+    ' Archive the abaIVPaletten rows after booking (set by the constructor).
+    Public Property MitArchivierung As Boolean
+
     Sub New(ByVal man As Mandant, zaehlListeId As Integer, verursacherTyp As TrackingEventType, verursacherTypDetailiert As String, verursacherId As Long, machineId As String, silentMode As Boolean)
         MyBase.New(man, New BehaviorConfiguration, silentMode)
         ' With this set, Execute archives the abaIVPaletten rows after booking.

@@ -37,6 +37,8 @@ namespace belnetor.Shared.FromSage
         Verkaufsmaßeinheit = Verkaufsmenge,
         Vertriebspackungsmaßeinheit = Verpackungsmenge,
         Lagermaßeinheit = Lagermenge,
+        // name of the pallet feedback (019): a stock movement counts in stock units
+        Lagerbewegung = Lagermenge,
         Nichts = Undefined,
         Artikelmengeart_Unbekannt = Undefined,
         Artikelmengeart_Verpackungseinheit = Verpackungsmenge,

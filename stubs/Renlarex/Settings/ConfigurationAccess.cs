@@ -56,5 +56,7 @@ namespace Renlarex.Settings.OfficeLine.ConfigurationService
     {
         public static bool IsDebugMode => Environment.GetEnvironmentVariable("RENLAREX_DEBUG") == "1";
         public static bool IsDebugDll => IsDebugMode;
+        // the names of the DLLs being debugged (RENLAREX_DEBUGDLL), empty when none
+        public static string DebugDll => Environment.GetEnvironmentVariable("RENLAREX_DEBUGDLL") ?? "";
     }
 }

@@ -12,6 +12,8 @@ namespace Renlarex.Core.Tools
         public static string DateToAdo(DateTime value) => DateToAdo(value, true);
         public static string DateToAdo(DateTime value, bool withTime)
             => "'" + value.ToString(withTime ? "yyyy-MM-dd HH:mm:ss" : "yyyy-MM-dd", CultureInfo.InvariantCulture) + "'";
+        /// <summary>A date as Germans write it: dd.MM.yyyy.</summary>
+        public static string DateToGerman(DateTime value) => value.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture);
         public static string DateToSqlServer(DateTime value) => DateToAdo(value, true);
 
         public static bool IsDate(object value)

@@ -49,6 +49,11 @@ namespace Renlarex.OfficeLine.Engine
         LMEmengenart = LagerMengeneinheit,
         Lagerbewegung = LagerMengeneinheit,
         VKmengenart = VerpackungsMengeneinheit,
-        VPmengenart = VerpackungsMengeneinheitVK
+        VPmengenart = VerpackungsMengeneinheitVK,
+        // further names of 019 (pallet kom positions, abaIFA): the piece count is the base unit
+        Verkaufsmengeneinheit = VerpackungsMengeneinheit,
+        VerpackungseinheitVK = VerpackungsMengeneinheitVK,
+        Handelsmengen = VerpackungsMengeneinheit,
+        Artikelmengenart_Stueckzahl = Basismengeneinheit
     }
 }

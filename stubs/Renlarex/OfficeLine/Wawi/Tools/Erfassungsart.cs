@@ -112,6 +112,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Warenausgangsbuch = Verkauf,
         Wareneingangsbuch = Einkauf,
         Stueckliste = 4700,
-        Beleg = 4800
+        Beleg = 4800,
+        // name of the pallet containers (019): a document just being created has no capture kind yet
+        Any = Keine
     }
 }
