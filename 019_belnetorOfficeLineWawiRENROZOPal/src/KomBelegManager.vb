@@ -824,7 +824,7 @@ Partial Public Class KomBelegManager
                 'Bei Verwendung von Chargen wird der Freigabestatus automatisch basierend auf den Chargen gesetzt. 
                 'Der Freigabestatus wird „vorrangig“ aber generell nach dem „schlechtesten“ Wert gesetzt. 
                 If _komBeleg.ResultPalette.FreigabeStatus = 0 Then
-                    _komBeleg.ResultPalette.FreigabeStatus = GetFreigabestatus(_komBeleg.ResultPalette.FreigabeStatus, GetChargeFreigabestatus(_man, kompos.Artikelnummer, kompos.AuspraegungID, charge.Charge))
+                    _komBeleg.ResultPalette.FreigabeStatus = GetFreigabestatus(_komBeleg.ResultPalette.FreigabeStatus, Chargen.BasicFunctions.GetChargeFreigabestatus(_man, kompos.Artikelnummer, kompos.AuspraegungID, charge.Charge))
                     _komBeleg.ResultPalette.FreigegebenVon = cHelper.FreigegebenVon
                     _komBeleg.ResultPalette.Freigabedatum = Date.Now
                 ElseIf _komBeleg.ResultPalette.FreigabeStatus = 3 Then
