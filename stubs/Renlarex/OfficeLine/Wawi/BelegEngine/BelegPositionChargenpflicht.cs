@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         Chargenpflicht = 1,
         Chargengruppe = 2,
         // the batch must fit the customer's analysis characteristics (101 tests this bit)
-        OmoChargAnalyse = 4
+        OmoChargAnalyse = 4,
+        // name of the pallet module (019), which names the enum ChargenPflicht
+        ChargenPflichtig = Chargenpflicht
     }
 }
