@@ -53,6 +53,11 @@ namespace Renlarex.OfficeLine.Engine
         // names of the MDE release (015): the sales packing unit (its quantity keeps the sales decimals); the stock unit
         // counted with the stock decimals, a kind of its own beside the stock unit
         VKBasis = VerpackungsMengeneinheitVK,
-        Lagermengeneinheit_nachkommastelllen = 4
+        Lagermengeneinheit_nachkommastelllen = 4,
+        // further names of 019 (pallet kom positions, abaIFA): the piece count is the base unit
+        Verkaufsmengeneinheit = VerpackungsMengeneinheit,
+        VerpackungseinheitVK = VerpackungsMengeneinheitVK,
+        Handelsmengen = VerpackungsMengeneinheit,
+        Artikelmengenart_Stueckzahl = Basismengeneinheit
     }
 }

@@ -114,6 +114,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Stueckliste = 4700,
         Beleg = 4800,
         // old interop name of the MDE release (015): a sales delivery note (abfAuftrag is AbfAuftrag)
-        abfLieferschein = Verkauf
+        abfLieferschein = Verkauf,
+        // name of the pallet containers (019): a document just being created has no capture kind yet
+        Any = Keine
     }
 }
