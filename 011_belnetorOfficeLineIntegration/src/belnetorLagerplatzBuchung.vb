@@ -17,6 +17,10 @@ Public Class belnetorLagerplatzBuchung
     ''' Each booking gets its own ParameterBag instance.
     ''' </summary>
     Public Bag As New ParameterBag
+    ''' <summary>
+    ''' Key of the booking in its collection; callers give each booking its own.
+    ''' </summary>
+    Public CollectionKey As String
 
     Public Sub New(ByVal initialerMandant As Mandant, ByVal initialesApplikationsDatum As Date, ByVal initialesMandantenJahr As Int16)
         MyBase.New(initialerMandant, initialesApplikationsDatum, initialesMandantenJahr)

@@ -1781,6 +1781,20 @@ Partial Public Class EtikettenConfigDataProvider
         sql.Append(", {0}Berechnungsart")
         Return sql.ToString
     End Function
+    ''' <summary>
+    ''' The parameters of ConfigLadungstraegerSaveCommand; Kto is always added, without mitKonto the SQL does not
+    ''' reference it.
+    ''' </summary>
+    Private Shared Sub ConfigLadungstraegerFillCommand(ByVal man As Mandant, ByVal config As EtikettenConfig, ByVal lt As ILadungstraeger, ByVal cmd As IGenericCommand)
+        cmd.AppendInParameter("Mandant", GetType(Int16), man.Id)
+        cmd.AppendInParameter("Kto", GetType(String), config.Kto)
+        cmd.AppendInParameter("Artikelnummer", GetType(String), config.Artikelnummer)
+        cmd.AppendInParameter("AuspraegungID", GetType(Int32), config.AuspraegungId)
+        cmd.AppendInParameter("Ladungstraeger", GetType(String), lt.Kennzeichen)
+        cmd.AppendInParameter("Typ", GetType(Int16), CShort(lt.Typ))
+        cmd.AppendInParameter("AnzahlFaktor", GetType(Int32), lt.AnzahlFaktor)
+        cmd.AppendInParameter("Berechnungsart", GetType(Int16), CShort(lt.Berechnungsart))
+    End Sub
     Private Shared Function ConfigLadungstraegerSqlInsertCommandFields(ByVal mitKonto As Boolean) As String
         Return String.Format(ConfigLadungstraegerSqlInsertCommandTemplate(mitKonto), "")
     End Function

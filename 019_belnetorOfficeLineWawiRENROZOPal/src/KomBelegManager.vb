@@ -364,7 +364,7 @@ Partial Public Class KomBelegManager
 
     Public Function AddPosition1(ByVal artikelnummer As String, ByVal auspraegungID As Integer, ByVal menge As Decimal, ByVal mengeneinheit As String, ByVal mengeart As Renlarex.OfficeLine.Engine.ArtikelMengenart, ByVal mengeBasis As Decimal, ByVal chargen As belnetor.OfficeLine.Integration.ChargenCollection, ByVal seriennummern As SeriennummernEintragCollection, collis As ColliCollection, ByVal herkunftsLagerplatzID As Integer, ByVal zielLagerplatzID As Integer, sourcePalPos As IPalettePosition) As IKomBelegPosition Implements IKomBelegManager.AddPosition
         Dim palChargen As New ChargenCollection
-        palChargen.AddChargen(chargen)
+        palChargen.Merge(chargen)
         ' CType throws InvalidCastException for any IPalettePosition that is not a
         ' PalettePosition; this happens outside the Catch of AddPosition, so it reaches the
         ' caller.

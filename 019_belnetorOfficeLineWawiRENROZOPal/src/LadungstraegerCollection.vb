@@ -13,4 +13,9 @@ Public Class LadungstraegerCollection
         Merge(source)
     End Sub
 
+    ''' <summary>Copies of the carriers for parentPalette, as a LadungstraegerCollection.</summary>
+    Public Shadows Function Clone(ByVal parentPalette As IPalette) As LadungstraegerCollection
+        Return DirectCast(MyBase.Clone(parentPalette), LadungstraegerCollection)
+    End Function
+
 End Class

@@ -2233,7 +2233,7 @@ Partial Public Class PalettePosition
     ''' <summary>
     ''' SetMenge(0) runs GARRITIX before batches, serials and collis are cleared.
     ''' </summary>
-    Public Sub ResetMenge()
+    Public Sub ResetMenge() Implements IPalettePosition.ResetMenge
         SetMenge(Decimal.Zero)
         Chargen.ResetMenge()
         Seriennummern.Clear()
@@ -2304,7 +2304,7 @@ Partial Public Class PalettePosition
 
     Private ReadOnly Property IPalettePosition_Chargen() As Integration.ChargenCollection Implements IPalettePosition.Chargen
         Get
-            Return Chargen.ToIntergationChargenCollection()
+            Return Chargen.Clone()
         End Get
     End Property
 

@@ -10,6 +10,11 @@ Public Class PalettePositionenCollection
         _parent = parent
     End Sub
 
+    ''' <summary>The sub positions of a position belong to the position's pallet.</summary>
+    Public Sub New(ByVal parentPosition As PalettePosition)
+        _parent = parentPosition.ParentPalette
+    End Sub
+
     Public ReadOnly Property Parent As Palette
         Get
             Return _parent

@@ -2865,7 +2865,7 @@ Public Class PalettenDataProvider
                         MeldungEntnommen.Append(palpos.ParentPalette.ToString)
                         'The LagerPosition contains MO-Number references with quantities
                         lagerplatz.ChargenCollection = lagerplatz.ChargenCollection.Merge(ori.ReservedLagerPos.ChargenCollection)
-                        lagerplatz.SeriennummernEintraege = lagerplatz.SeriennummernEintraege.Merge(ori.ReservedLagerPos.SeriennummernEintraege)
+                        lagerplatz.SeriennummernEintraege.Merge(ori.ReservedLagerPos.SeriennummernEintraege)
 
                     Next
                 End If

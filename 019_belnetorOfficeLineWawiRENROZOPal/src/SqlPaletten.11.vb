@@ -30,6 +30,34 @@ Partial Public Class SqlPaletten
         command.AppendInParameter("Artikelnummer", GetType(String), ladungstraeger.Artikelnummer)
     End Sub
 
+    ' The parameters of BelegLadungstraegerContainerSaveCommand (key, BelegLadungstraegerContainerSqlInsertCommandTemplate and
+    ' BelegLadungstraegerContainerSqlUpdateCommandText).
+    Private Shared Sub BelegLadungstraegerContainerFillCommand(ByVal man As Mandant, ByVal beleg As Beleg, ByVal lt As Ladungstraeger, ByVal command As IGenericCommand)
+        command.AppendInParameter("Mandant", GetType(Int16), man.Id)
+        command.AppendInParameter("BelId", GetType(Int32), beleg.Handle)
+        command.AppendInParameter("Ladungstraeger", GetType(String), lt.Kennzeichen)
+        command.AppendInParameter("Verursacher", GetType(Int16), CShort(lt.Verursacher))
+        command.AppendInParameter("Typ", GetType(Int16), CShort(lt.Typ))
+        command.AppendInParameter("Anzahl", GetType(Int32), lt.Anzahl)
+        command.AppendInParameter("AnzahlFaktor", GetType(Int32), lt.AnzahlFaktor)
+        command.AppendInParameter("Berechnungsart", GetType(Int16), CShort(lt.Berechnungsart))
+#If TRFS <> 1 Then
+        command.AppendInParameter("BuchungID", GetType(Int32), lt.BuchungID)
+        command.AppendInParameter("Artikelnummer", GetType(String), lt.Artikelnummer)
+#End If
+    End Sub
+
+    ' The parameters of MdeBelegLadungstraegerContainerSaveCommand (key and MdeBelegLadungstraegerContainerSqlInsertCommandTemplate).
+    Private Shared Sub MdeBelegLadungstraegerContainerFillCommand(ByVal man As Mandant, ByVal mdeBelId As Int64, ByVal sessionId As Int32, ByVal maschinenNr As String, ByVal lt As Ladungstraeger, ByVal command As IGenericCommand)
+        command.AppendInParameter("Mandant", GetType(Int16), man.Id)
+        command.AppendInParameter("MachineID", GetType(String), maschinenNr)
+        command.AppendInParameter("SessionID", GetType(Int32), sessionId)
+        command.AppendInParameter("MdeBelID", GetType(Int64), mdeBelId)
+        command.AppendInParameter("Ladungstraeger", GetType(String), lt.Kennzeichen)
+        command.AppendInParameter("Verursacher", GetType(Int16), CShort(lt.Verursacher))
+        command.AppendInParameter("Anzahl", GetType(Int32), lt.Anzahl)
+    End Sub
+
     ' The load carrier of the master table by its Kennzeichen and type.
     Public Shared Function LadungstraegerSelect(ByVal man As Mandant, ByVal ladungstraegerKennzeichen As String, ByVal typ As PalettenEnum.Ladungstraegertyp) As IGenericCommand
         Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(String.Format("SELECT * FROM {0} WHERE Mandant = @Mandant AND Ladungstraeger = @Ladungstraeger AND Typ = @Typ", TABLE_LADUNGSTRAEGER), True)

@@ -224,6 +224,65 @@ Partial Public Class SqlPaletten
 
     End Sub
 
+    ''' <summary>
+    ''' The parameters of PaletteSaveCommand (print row): all pallet parameters first, then the print columns of
+    ''' palettePrintSqlInsertCommandTemplate (job, sub id, document, print settings, barcode texts, header lines).
+    ''' </summary>
+    Private Shared Sub paletteFillCommand(ByVal man As Mandant, ByVal palette As Palette, ByVal druckJobId As Integer, ByVal druckJobIdSubID As Integer,
+                                          ByVal belid As Integer, ByVal erfassungsart As Renlarex.OfficeLine.Wawi.Tools.Erfassungsart, ByVal printConfig As belnetor.OfficeLine.Integration.Print.PrintConfig,
+                                          ByVal command As IGenericCommand, ByVal fullInfo As Boolean)
+        Dim mandantBase As MandantBase = CType(man, MandantBase)
+        paletteFillCommand(man, palette, command, fullInfo)
+
+        command.AppendInParameter("DruckJobId", GetType(Integer), druckJobId)
+        command.AppendInParameter("ID", GetType(Integer), druckJobIdSubID)
+        command.AppendInParameter("BelID", GetType(Integer), belid)
+        command.AppendInParameter("Erfassungsart", GetType(Int16), CShort(erfassungsart))
+
+        command.AppendInParameter("Bericht", GetType(String), printConfig.Report)
+        command.AppendInParameter("Drucker", GetType(String), printConfig.Printer)
+        command.AppendInParameter("AnzahlEtiketten", GetType(Int16), printConfig.Quantity)
+        command.AppendInParameter("DruckMitVorschau", GetType(Int16), CShort(printConfig.Preview))
+
+        command.AppendInParameter("ConnID", GetType(Integer), mandantBase.MultiUserServiceMain.ConnectionId())
+        command.AppendInParameter("IstMischpalette", GetType(Int16), CShort(palette.IstMischpalette))
+
+        ' Barcode texts as for the position labels: the AIElement prefix plus the value, and "(prefix)value" for the
+        ' text under the bars. Weights and measures go with two decimals as six digits (12.5 gives "001250").
+        command.AppendInParameter("VersandeinheitBarcode", GetType(String), My.Resources.AIElementVersandeinheit & palette.Versandeinheit)
+        command.AppendInParameter("VersandeinheitBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementVersandeinheit, palette.Versandeinheit))
+        command.AppendInParameter("NettogewichtBarcode", GetType(String), My.Resources.AIElementNettogewicht & barcodeMass(palette.Nettogewicht))
+        command.AppendInParameter("NettogewichtBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementNettogewicht, barcodeMass(palette.Nettogewicht)))
+        command.AppendInParameter("BruttogewichtBarcode", GetType(String), My.Resources.AIElementBruttogewicht & barcodeMass(palette.Bruttogewicht))
+        command.AppendInParameter("BruttogewichtBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementBruttogewicht, barcodeMass(palette.Bruttogewicht)))
+        command.AppendInParameter("HoeheBarcode", GetType(String), My.Resources.AIElementHoehe & barcodeMass(palette.Hoehe))
+        command.AppendInParameter("HoeheBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementHoehe, barcodeMass(palette.Hoehe)))
+        command.AppendInParameter("LaengeBarcode", GetType(String), My.Resources.AIElementLaenge & barcodeMass(palette.Laenge))
+        command.AppendInParameter("LaengeBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementLaenge, barcodeMass(palette.Laenge)))
+        command.AppendInParameter("BreiteBarcode", GetType(String), My.Resources.AIElementBreite & barcodeMass(palette.Breite))
+        command.AppendInParameter("BreiteBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementBreite, barcodeMass(palette.Breite)))
+        ' A date that IsValidDate rejects gives empty texts.
+        If Renlarex.Core.Tools.DateTimeHelper.IsValidDate(palette.Herstellungsdatum) Then
+            command.AppendInParameter("HerstellungsdatumFormatiert", GetType(String), palette.Herstellungsdatum.ToString("dd.MM.yyyy"))
+            command.AppendInParameter("HerstellungsdatumBarcode", GetType(String), My.Resources.AIElementHerstellungsdatum & palette.Herstellungsdatum.ToString("yyMMdd"))
+            command.AppendInParameter("HerstellungsdatumBarcodeFormatiert", GetType(String), String.Format("({0}){1}", My.Resources.AIElementHerstellungsdatum, palette.Herstellungsdatum.ToString("yyMMdd")))
+        Else
+            command.AppendInParameter("HerstellungsdatumFormatiert", GetType(String), String.Empty)
+            command.AppendInParameter("HerstellungsdatumBarcode", GetType(String), String.Empty)
+            command.AppendInParameter("HerstellungsdatumBarcodeFormatiert", GetType(String), String.Empty)
+        End If
+
+        ' The two header lines of sender (company name, setting 1) and receiver (customer name, then the address).
+        command.AppendInParameter("AbsenderKopfzeile1", GetType(String), Renlarex.Core.Tools.ConversionHelper.ToString(man.PropertyManager.GetValue(1)))
+        command.AppendInParameter("AbsenderKopfzeile2", GetType(String), String.Empty)
+        command.AppendInParameter("EmpfaengerKopfzeile1", GetType(String), palette.KundeName1 & Environment.NewLine & palette.KundeName2)
+        command.AppendInParameter("EmpfaengerKopfzeile2", GetType(String), man.AdressManager.AdressFormatter.Format(CShort(2), "", "", "", "", palette.KundeStrasse, palette.KundeLand, palette.KundePlz, palette.KundeOrt))
+    End Sub
+
+    Private Shared Function barcodeMass(ByVal wert As Decimal) As String
+        Return Math.Round(wert * 100D).ToString("000000")
+    End Function
+
     Private Shared Function paletteSqlUpdateCommandText(ByVal man As Mandant, palette As Palette, ByVal fullInfo As Boolean) As String
         Dim textBuilder As New System.Text.StringBuilder
 

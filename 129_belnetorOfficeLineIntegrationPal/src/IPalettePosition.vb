@@ -221,6 +221,11 @@ Public Interface IPalettePosition
     ''' </summary>
     Overloads Sub CopyTo(ByVal palPos As IPalettePosition, ByVal deepCopy As Boolean)
 
+    '' <summary>
+    '' Clears the quantity of this position together with its batches, serial numbers and collis
+    '' </summary>
+    Sub ResetMenge()
+
 #End Region
 
 #Region "Properties"

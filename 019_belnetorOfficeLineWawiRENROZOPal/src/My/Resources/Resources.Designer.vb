@@ -27,6 +27,48 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property AIElementBreite() As String
+            Get
+                Return ResourceManager.GetString("AIElementBreite", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property AIElementBruttogewicht() As String
+            Get
+                Return ResourceManager.GetString("AIElementBruttogewicht", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property AIElementHerstellungsdatum() As String
+            Get
+                Return ResourceManager.GetString("AIElementHerstellungsdatum", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property AIElementHoehe() As String
+            Get
+                Return ResourceManager.GetString("AIElementHoehe", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property AIElementLaenge() As String
+            Get
+                Return ResourceManager.GetString("AIElementLaenge", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property AIElementNettogewicht() As String
+            Get
+                Return ResourceManager.GetString("AIElementNettogewicht", Culture)
+            End Get
+        End Property
+
+        Friend ReadOnly Property AIElementVersandeinheit() As String
+            Get
+                Return ResourceManager.GetString("AIElementVersandeinheit", Culture)
+            End Get
+        End Property
+
         Friend ReadOnly Property AIElementCharge() As String
             Get
                 Return ResourceManager.GetString("AIElementCharge", Culture)
