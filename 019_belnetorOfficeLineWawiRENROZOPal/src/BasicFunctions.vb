@@ -1096,7 +1096,7 @@ Public Class BasicFunctions
             For Each palpos As PalettePosition In pal.Positionen
                 If palpos.Chargen.Count > 0 Then
                     ' Belegt den Freigabestati der PalettenPosition aus den Chargensperren.
-                    For Each eintrag As ChargenEintrag In palpos.Chargen
+                    For Each eintrag As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag In palpos.Chargen
                         pal.FreigabeStatus = Basic.BasicFunctions.GetFreigabestatus(pal.FreigabeStatus, Chargen.BasicFunctions.GetChargeFreigabestatus(pal.Mandant, palpos.Artikelnummer, palpos.AuspraegungID, eintrag.Charge))
                     Next
                     ' hasChargen stays True only when no position has a charge entry, and such

@@ -103,7 +103,7 @@ Public Class abaIFA
 
                 ' Nothing is initialized unless the storage-entry semaphore is obtained; on
                 ' failure Init returns False with error 5006.
-                If Not Tools.LockSemaphore(_man, _semaphoreErfassungLager, "Buchungserfassung Lager") Then
+                If Not Tools.LockSemaphore(_man, _semaphoreErfassungLager, "Buchungserfassung Lager", "") Then
                     Init = False
                     Errors.AppendError(5006, StringHelper.ReplaceParameters("$1 '$2' konnte nicht initialisiert werden.", "Object", "abaInterneFA"))
                     Init = False

@@ -9,6 +9,7 @@ Public Enum PropertyTypeEnum
     ClientComputer = 2
     Benutzer = 3
     RVB = 4
+    PlatzManagement = 5
 End Enum
 
 #End Region

@@ -1649,6 +1649,7 @@ CREATE TABLE ELBELORLagerplatzbuchungen (
     Referenz varchar(255) NULL,
     Memo varchar(max) NULL,
     Bewegungsdatum datetime NULL,
+    Eingangsdatum datetime NULL,
     Jahr smallint NULL,
     Benutzer varchar(128) NULL,
     Status smallint NULL,

@@ -150,5 +150,12 @@ namespace Renlarex.OfficeLine.Shared
         IEnumerator IEnumerable.GetEnumerator() => _items.GetEnumerator();
 
         public override string ToString() => GetDescriptionSummary();
+
+        /// <summary>Adds every item of this list to <paramref name="target"/>; this list keeps them (019 Palette).</summary>
+        public void Attach(ApplicationStateInfo target)
+        {
+            if (target == null) return;
+            target.Add(this);
+        }
     }
 }

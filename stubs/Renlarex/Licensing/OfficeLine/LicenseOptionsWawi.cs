@@ -18,6 +18,10 @@ namespace Renlarex.Licensing.OfficeLine
         /// <summary>Storage options, storage-place kinds of an article, the withdrawal method (015).</summary>
         Lageroption = 262144,
         ArtikelLagerLagerungsort = 524288,
-        Entnahmeverfahren = 1048576
+        Entnahmeverfahren = 1048576,
+        /// <summary>Article variant module (019).</summary>
+        VarianteModul = 2097152,
+        /// <summary>Pallet module with storage places (019).</summary>
+        AbaceutsPaletten = 4194304
     }
 }

@@ -439,5 +439,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             AuspraegungsHandle = 0;
             Menge = MengeBasis = Einzelpreis = Gesamtpreis = 0m;
         }
+        /// <summary>A copy of this position as a new line of the same document (new handle on save); the copy's add-on
+        /// properties (GARRITIXProperties) are its own, empty (019 moves pallets to it).</summary>
+        public BelegPosition Clone()
+        {
+            var p = CloneTo(Parent);
+            p.GARRITIXProperties = new ParameterBag();
+            return p;
+        }
     }
 }

@@ -5,5 +5,6 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
 {
     public class BelegStuecklisteCollection : List<BelegStueckliste>
     {
+        public BelegStueckliste ItemByIndex(int index) => this[index];
     }
 }

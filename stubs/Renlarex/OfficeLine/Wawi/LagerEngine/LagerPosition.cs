@@ -25,5 +25,27 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public int RueckmeldungHandle { get; set; }
         public ChargenEintragCollection ChargenCollection { get; set; } = new ChargenEintragCollection();
         public SeriennummernEintragCollection SeriennummernEintraege { get; set; } = new SeriennummernEintragCollection();
+
+        /// <summary>Adds the quantities of <paramref name="other"/> to this position (a batch already here takes the other's
+        /// quantity, a new batch or serial number is added as a copy) and returns this position.</summary>
+        public LagerPosition Merge(LagerPosition other)
+        {
+            if (other == null || ReferenceEquals(other, this)) return this;
+            Menge += other.Menge;
+            MengeBasis += other.MengeBasis;
+            if (ChargenCollection == null) ChargenCollection = new ChargenEintragCollection();
+            if (other.ChargenCollection != null)
+                foreach (var ch in other.ChargenCollection)
+                {
+                    var hier = ChargenCollection.Find(c => c.Charge == ch.Charge);
+                    if (hier != null) hier.Menge += ch.Menge;
+                    else ChargenCollection.Add(ch.Clone());
+                }
+            if (SeriennummernEintraege == null) SeriennummernEintraege = new SeriennummernEintragCollection();
+            if (other.SeriennummernEintraege != null)
+                foreach (var sn in other.SeriennummernEintraege)
+                    if (!SeriennummernEintraege.Exists(s => s.Seriennummer == sn.Seriennummer)) SeriennummernEintraege.Add(sn);
+            return this;
+        }
     }
 }

@@ -107,8 +107,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 if (zugang) Book(ziel.PlatzHandle, 1);
                 lagerJob?.EnsureSaved();
                 BuchungsHandle = BuchungsHandleNew != 0 ? BuchungsHandleNew : _man.MainDevice.GetTan("ELBELORLagerplatzbuchungen", _man.Id);
-                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Jahr, Benutzer) "
-                    + "VALUES (@Mandant, @BuchungsID, @Job, @Bewegungsart, @Bestandswirkung, @Artikelnummer, @AuspraegungID, @HerkunftsLPKennung, @ZielLPKennung, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Jahr, @Benutzer)");
+                var cmd = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Einstandspreis, Einzelpreis, Referenz, Memo, Bewegungsdatum, Eingangsdatum, Jahr, Benutzer) "
+                    + "VALUES (@Mandant, @BuchungsID, @Job, @Bewegungsart, @Bestandswirkung, @Artikelnummer, @AuspraegungID, @HerkunftsLPKennung, @ZielLPKennung, @MengeLager, @MengeBasis, @Einstandspreis, @Einzelpreis, @Referenz, @Memo, @Bewegungsdatum, @Eingangsdatum, @Jahr, @Benutzer)");
                 cmd.AppendInParameter("Mandant", typeof(short), _man.Id);
                 cmd.AppendInParameter("BuchungsID", typeof(int), BuchungsHandle);
                 cmd.AppendInParameter("Job", typeof(int), lagerJob?.JobHandle ?? 0);
@@ -125,6 +125,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                 cmd.AppendInParameter("Referenz", typeof(string), Referenz);
                 cmd.AppendInParameter("Memo", typeof(string), Memo);
                 cmd.AppendInParameter("Bewegungsdatum", typeof(DateTime), Bewegungsdatum);
+                cmd.AppendInParameter("Eingangsdatum", typeof(DateTime), Eingangsdatum == DateTime.MinValue ? (object)DBNull.Value : Eingangsdatum);
                 cmd.AppendInParameter("Jahr", typeof(short), MandantenJahr);
                 cmd.AppendInParameter("Benutzer", typeof(string), _man.Benutzer.Name);
                 cmd.ExecuteNonQuery();
@@ -265,5 +266,10 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
                     c.ExecuteNonQuery();
                 }
         }
+
+        /// <summary>The date the goods came in (019: the filling date), saved with the booking.</summary>
+        public DateTime Eingangsdatum { get; set; }
+        /// <summary>The booking heeds pending (not yet booked) bookings; the stand-in books each booking at once, so there are none.</summary>
+        public bool CheckSchwebendeBuchung { get; set; }
     }
 }

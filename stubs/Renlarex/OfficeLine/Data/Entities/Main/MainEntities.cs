@@ -72,6 +72,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             EKBelegePositionenBedarfVerursacher = new PpsRessourcenTable<EKBelegePositionenBedarfVerursacherItem, EKBelegePositionenBedarfVerursacherSet>(device, "ELBELOREKBelegePositionenBedarfVerursacher", "Mandant", "BelPosID", "VerursacherID", "Verursachertyp");
             PpsFaBelegeBedarfVerursacher = new PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet>(device, "ELBELORPpsFaBelegeBedarfVerursacher", "Mandant", "BelID");
             VKVorgaengePositionen = new EntityTable<VKVorgaengePositionenItem>(device, "ELBELORVKVorgaengePositionen", "VorPosID", "Mandant");
+            // an article's descriptions in a language (019)
+            ArtikelBezeichnung = new EntityTable<ArtikelBezeichnungItem>(device, "ELBELORArtikelBezeichnung", "Artikelnummer", "Mandant", "Sprache");
         }
 
         public GenericDevice Adapter { get; }
@@ -135,5 +137,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public PpsRessourcenTable<PpsFaBelegeBedarfVerursacherItem, PpsFaBelegeBedarfVerursacherSet> PpsFaBelegeBedarfVerursacher { get; }
         public EntityTable<VKVorgaengePositionenItem> VKVorgaengePositionen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
+        public EntityTable<ArtikelBezeichnungItem> ArtikelBezeichnung { get; }
     }
 }

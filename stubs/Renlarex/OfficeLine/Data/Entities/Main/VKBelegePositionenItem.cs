@@ -13,5 +13,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string ArtikelnummerValue => Artikelnummer ?? string.Empty;
         public int? AuspraegungID { get; set; }
         public int AuspraegungIDValue => AuspraegungID.GetValueOrDefault();
+        public int BelIDValue => BelID;
     }
 }
