@@ -32,4 +32,16 @@ Public Class PalettePositionenCollection
         End Get
     End Property
 
+    ''' <summary>The position with this key (its CollectionKey, "Versandeinheit:Belegjahr:StID"); Nothing when there is none.</summary>
+    Default Public Overloads ReadOnly Property Item(ByVal key As String) As IPalettePosition
+        Get
+            Return Find(Function(p) p.CollectionKey = key)
+        End Get
+    End Property
+
+    ''' <summary>True when a position with this key is in the collection.</summary>
+    Public Overloads Function Contains(ByVal key As String) As Boolean
+        Return Item(key) IsNot Nothing
+    End Function
+
 End Class
