@@ -315,7 +315,7 @@ Public Class BestandKorrektur
         End If
 
         'Bestand anpassen
-        lagerPosBestand.Substruct(lagerPosToEntn, ah.Chargenpflicht = Chargenpflicht.si)
+        lagerPosBestand.Substruct(lagerPosToEntn, ah.Chargenpflicht = belnetor.Shared.FromSage.ArtikelChargenPflicht.OhneBestand)
         Return lagerplatzBuhung
     End Function
 

@@ -300,6 +300,48 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
     End Function
 
     ''' <summary>
+    ''' Adds a new MDE position for the article of a document position or parts-list entry, with the
+    ''' element's texts, quantity kind, unit and price and the given location, in the parts list of
+    ''' mdePosParent when one is given. Quantities are added by the caller.
+    ''' </summary>
+    Private Function AddMdeArtikelPosition(ByVal posElement As AbfBelegPositionsBaseElement, ByVal mdePosParent As MdeBelegPosition,
+                                           ByVal platzId As Integer, ByVal istFertigungsartikel As Boolean) As MdeBelegPosition
+        Dim mdePos As MdeBelegPosition = Me.MdeBeleg.addPosition
+
+        If Not mdePos.InitArtikel(posElement.Artikelnummer, posElement.AuspraegungsHandle, True) Then
+            Throw New OfficeLineException(5405, String.Format(My.Resources.errX0InitFailed, "Artikel '" & posElement.Artikelnummer & "'"))
+        End If
+
+        With mdePos
+            .LagerplatzID = platzId
+
+            SetArtikelBezeichnung(Man, mdePos, .ArtikelHelper, posElement)
+
+            ' The quantity kind brings the article's factor and decimals; the unit and price are the
+            ' element's, as GetExistingMdePosition compares them.
+            .MengeArt = CShort(posElement.Mengenart)
+            .Mengeneinheit = posElement.Mengeneinheit
+            .Einzelpreis = posElement.Einzelpreis
+
+            ' A manufactured article carries its resolved resource list as parts list.
+            If istFertigungsartikel Then
+                .StuecklistenTyp = MdeEnum.MdeStuecklistenTypen.MdeStuecklistenTypPpsRessourcenliste
+            End If
+
+            If Not (.FarbeID > 0) Then .FarbeID = PosFarbeId
+            If String.IsNullOrWhiteSpace(.FarbeIDHex) Then .FarbeIDHex = PosFarbeIdHex
+        End With
+
+        If mdePosParent IsNot Nothing Then
+            If Not mdePosParent.addMdePositionStuecklistenItem(mdePos) Then
+                Throw New OfficeLineException(5405, "Stücklistenelement einfügen fehlgeschlagen.")
+            End If
+        End If
+
+        Return mdePos
+    End Function
+
+    ''' <summary>
     ''' Copies one MDE position into another MDE document, scaled by teilmengeFaktor, merging
     ''' into an equal position if one exists. New location IDs above zero override the source
     ''' locations.

@@ -1209,7 +1209,7 @@ Public MustInherit Class MdeBuildBaseCore
         End Try
 
     End Sub
-    Public Sub PrintPalettenPrepare(ByVal paletten As PalettenCollectionBase, ByVal belID As Integer, ByVal erfassungsart As Erfassungsart)
+    Public Sub PrintPalettenPrepare(ByVal paletten As PalettenCollectionBase, ByVal belID As Integer, Optional ByVal erfassungsart As Erfassungsart = 0)
         For Each pal As IPalette In paletten
             PrintPalettenPrepare(pal, belID, erfassungsart)
         Next

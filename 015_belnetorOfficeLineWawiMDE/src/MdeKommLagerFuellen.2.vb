@@ -657,7 +657,7 @@ Partial Public Class MdeKommLagerFuellen
                 ' The batch query and all target fields below use intPlatz, so this choice decides
                 ' whose batches are subtracted.
                 If MdeSollbelegLagerposMode = MdeKommLagerSollbelegLagerposMode.LagerposModeKumuliert Then
-                    intPlatz = Me.Item(artikelHelperOl.PlatzID)
+                    intPlatz = GetZiellagerplatzId(artikelHelperOl.PlatzID)
                 Else
                     intPlatz = rs.GetInt32("PlatzID")
                 End If

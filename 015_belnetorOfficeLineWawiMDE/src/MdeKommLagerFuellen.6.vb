@@ -643,7 +643,7 @@ Partial Public Class MdeKommLagerFuellen
                         End If
                     End If
 
-                    .Item("ZiellagerplatzID") = Me(oArtikelHelper.PlatzID)
+                    .Item("ZiellagerplatzID") = GetZiellagerplatzId(oArtikelHelper.PlatzID)
 
                     .Item("HerkunftsLagerkennung") = OfficeLine.Integration.LagerIntegration.Lagerplatz2Lagerkennung(_mandant, ConversionHelper.ToInt32(.Item("HerkunftslagerplatzID")))
                     .Item("ZielLagerkennung") = OfficeLine.Integration.LagerIntegration.Lagerplatz2Lagerkennung(_mandant, ConversionHelper.ToInt32(.Item("ZiellagerplatzID")))

@@ -826,9 +826,9 @@ Public Class MdePositionReferenz
         End Try
     End Function
 
-    Public Function AddMdePositionPalette(ByVal versandeinheit As String, ByVal belegJahr As Short) As MdePositionRefPal
+    Public Function AddMdePositionPalette(ByVal versandeinheit As String, Optional ByVal belegJahr As Short = 0) As MdePositionRefPal
 
-        ' Both stock ids are 0.
+        ' Both stock ids are 0, and the year is 0 when none is given.
         Return AddMdePositionPalette(versandeinheit, belegJahr, 0, 0)
 
     End Function

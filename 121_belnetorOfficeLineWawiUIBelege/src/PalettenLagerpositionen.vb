@@ -61,4 +61,11 @@ Public Class PalettenLagerpositionen
         Return String.Format("{0}:{1}:{2}:{3}", versandeinheit, belegJahr, stId, referenzStId)
     End Function
 
+    ''' <summary>
+    ''' The key without the reference StID (015's pallet stock positions). Example: MakeKey(7, 3, 12) gives "7:3:12".
+    ''' </summary>
+    Public Shared Function MakeKey(ByVal versandeinheit As Long, ByVal belegJahr As Short, ByVal stId As Integer) As String
+        Return String.Format("{0}:{1}:{2}", versandeinheit, belegJahr, stId)
+    End Function
+
 End Class

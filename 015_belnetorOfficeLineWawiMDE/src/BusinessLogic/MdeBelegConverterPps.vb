@@ -2328,6 +2328,185 @@ Partial Public Class MdeBelegConverterPps
     End Sub
 
     ''' <summary>
+    ''' Creates the target position for the article the FA produces, with mengeLME in the stock
+    ''' unit, and returns it in mdePosResult. Without faPos the reference names the FA alone; a given
+    ''' parent takes the position into its parts list.
+    ''' </summary>
+    Private Function ConvertPpsBelegKopf2MdeBelegPos(ByVal fa As Beleg, ByVal faPos As BelegPosition, ByVal charge As String,
+                                                     ByVal mengeLME As Decimal, ByVal platzId As Integer,
+                                                     ByVal mdePosParent As MdeBelegPosition, ByRef mdePosResult As MdeBelegPosition) As Boolean
+        If fa Is Nothing Then Return False
+
+        Dim artikelHelper As ArtikelHelperOL = GetArtikelHelperOl(fa.Artikelnummer, fa.AuspraegungsHandle)
+        If artikelHelper Is Nothing Then
+            Throw New OfficeLineException(5405, String.Format(My.Resources.errX0InitFailed, "Artikel '" & fa.Artikelnummer & "'"))
+        End If
+
+        Dim mdePos As MdeBelegPosition = Nothing
+        If Me.MdeBelegart.IstSollPositionenZusammenfassen Then
+            mdePos = GetExistingMdePosPps(fa.Artikelnummer, fa.AuspraegungsHandle, platzId, mdePosParent)
+        End If
+
+        If mdePos Is Nothing Then
+            mdePos = NewMdePosPps(fa.Artikelnummer, fa.AuspraegungsHandle, platzId, mdePosParent)
+            MdeBelegConverterBase.SetArtikelBezeichnung(_man, mdePos, artikelHelper, fa)
+            ' The material positions of the FA may hang beneath the produced article.
+            mdePos.StuecklistenTyp = MdeEnum.MdeStuecklistenTypen.MdeStuecklistenTypProduktion
+        End If
+
+        Dim mengeBasis As Decimal = mdePos.ConvertToBasisMenge(mengeLME, Renlarex.OfficeLine.Engine.ArtikelMengenart.ArtikelMengenartLager)
+        mdePos.MengeBasis += mengeBasis
+        mdePos.Menge += mengeLME
+
+        ToleranzmengenHinzufuegen(mdePos, fa, mengeBasis)
+
+        Dim faBelPosId As Integer = 0
+        If faPos IsNot Nothing Then faBelPosId = faPos.BelegPositionsHandle
+        AddMdePosReferenzPps(mdePos, fa, faBelPosId, mengeBasis, charge, fa.SollStarttermin)
+
+        mdePosResult = mdePos
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Takes one FA material line into the target document with mengeLME in the stock unit: a new
+    ''' position, or the matching one when the type merges target positions. The line is referenced
+    ''' as FA position, with its reserved batches when mitSollChargen is set, and the position used is
+    ''' returned in mdePosResult.
+    ''' </summary>
+    Private Function ConvertPpsBelegPos2MdeBelegPosNeu(ByVal fa As Beleg, ByVal faPos As BelegPosition, ByVal ebene As Integer,
+                                                       ByVal mengeLME As Decimal, ByVal mitSollChargen As Boolean,
+                                                       ByVal mdePosParent As MdeBelegPosition, ByRef mdePosResult As MdeBelegPosition) As Boolean
+        If fa Is Nothing OrElse faPos Is Nothing Then Return False
+
+        If _debugOutput Then
+            Debug.Print(String.Format("Methode {0}: FA-Pos.'{1}': {2} ({3}) für FA '{4}'; Ebene={5}",
+                                      MethodBase.GetCurrentMethod().Name, faPos.PositionExternAnzeige, faPos.Matchcode, mengeLME, fa.BelegHandle, ebene))
+        End If
+
+        Dim artikelHelper As ArtikelHelperOL = GetArtikelHelperOl(faPos.RessourceNummer, faPos.AuspraegungsHandle)
+        If artikelHelper Is Nothing Then
+            Throw New OfficeLineException(5405, String.Format(My.Resources.errX0InitFailed, "Artikel '" & faPos.RessourceNummer & "'"))
+        End If
+
+        Dim mdePos As MdeBelegPosition = Nothing
+        If Me.MdeBelegart.IstSollPositionenZusammenfassen Then
+            mdePos = GetExistingMdePosPps(faPos.RessourceNummer, faPos.AuspraegungsHandle, faPos.PlatzHandle, mdePosParent)
+        End If
+
+        If mdePos Is Nothing Then
+            mdePos = NewMdePosPps(faPos.RessourceNummer, faPos.AuspraegungsHandle, faPos.PlatzHandle, mdePosParent)
+            MdeBelegConverterBase.SetArtikelBezeichnung(_man, mdePos, artikelHelper, faPos)
+            mdePos.Einzelpreis = faPos.SollEinzelpreis
+        End If
+
+        Dim mengeBasis As Decimal = mdePos.ConvertToBasisMenge(mengeLME, Renlarex.OfficeLine.Engine.ArtikelMengenart.ArtikelMengenartLager)
+        mdePos.MengeBasis += mengeBasis
+        mdePos.Menge += mengeLME
+
+        ToleranzmengenHinzufuegen(mdePos, faPos, mengeBasis)
+
+        Dim liefertermin As Date = fa.SollStarttermin
+        If DateTimeHelper.IsValidDate(faPos.Bedarfstermin) Then liefertermin = faPos.Bedarfstermin
+        Dim mdePosRef As MdePositionReferenz = AddMdePosReferenzPps(mdePos, fa, faPos.BelegPositionsHandle, mengeBasis, String.Empty, liefertermin)
+
+        If mitSollChargen Then
+            AddSollChargenPpsToMdePosRef(faPos, mdePosRef)
+        End If
+
+        mdePosResult = mdePos
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Adds an article position in the stock unit with its storage location, in the parts list of
+    ''' mdePosParent when one is given.
+    ''' </summary>
+    Private Function NewMdePosPps(ByVal artikel As String, ByVal auspraegungId As Integer, ByVal platzId As Integer,
+                                  ByVal mdePosParent As MdeBelegPosition) As MdeBelegPosition
+        Dim mdePos As MdeBelegPosition = Me.MdeBeleg.addPosition
+
+        If Not mdePos.InitArtikel(artikel, auspraegungId, True) Then
+            Throw New OfficeLineException(5405, String.Format(My.Resources.errX0InitFailed, "Artikel '" & artikel & "'"))
+        End If
+
+        ' Same rule as for resource lines: purchase and sales types store the location as storage
+        ' location, stock movement, picking and PPS types as origin location.
+        Dim kennzeichen As String = Me.MdeBeleg.MdeBelegKennzeichen
+        If Not (MdeBelegarten.MdeBelegartIstEK(_man, kennzeichen) OrElse MdeBelegarten.MdeBelegartIstVK(_man, kennzeichen)) AndAlso
+            (MdeBelegarten.MdeBelegartIstLagerbewegung(_man, kennzeichen) OrElse MdeBelegarten.MdeBelegartIstKommissionierung(_man, kennzeichen) OrElse
+             MdeBelegarten.MdeBelegartIstPPS(_man, kennzeichen)) Then
+            mdePos.HerkunftsLPKennung = platzId
+        Else
+            mdePos.LagerplatzID = platzId
+        End If
+
+        mdePos.MengeArt = CShort(Renlarex.OfficeLine.Engine.ArtikelMengenart.ArtikelMengenartLager)
+
+        If Not (mdePos.FarbeID > 0) Then mdePos.FarbeID = PosFarbeId
+        If String.IsNullOrWhiteSpace(mdePos.FarbeIDHex) Then mdePos.FarbeIDHex = PosFarbeIdHex
+
+        If mdePosParent IsNot Nothing Then
+            If Not mdePosParent.addMdePositionStuecklistenItem(mdePos) Then
+                Throw New OfficeLineException(5405, "Stücklistenelement einfügen fehlgeschlagen.")
+            End If
+        End If
+
+        Return mdePos
+    End Function
+
+    ''' <summary>
+    ''' The first article position of the same article, variant, location and colour at the same
+    ''' level (the document, or the parts list of mdePosParent).
+    ''' </summary>
+    Private Function GetExistingMdePosPps(ByVal artikel As String, ByVal auspraegungId As Integer, ByVal platzId As Integer,
+                                          ByVal mdePosParent As MdeBelegPosition) As MdeBelegPosition
+        Dim kandidaten As IEnumerable(Of MdeBelegPosition)
+        If mdePosParent Is Nothing Then
+            kandidaten = Me.MdeBeleg.MdePositionen
+        Else
+            kandidaten = mdePosParent.Stueckliste
+        End If
+
+        Return kandidaten.FirstOrDefault(Function(p) p.lPosType = MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel AndAlso
+                                             p.Artikelnummer = artikel AndAlso p.AuspraegungID = auspraegungId AndAlso
+                                             If(p.HerkunftsLPKennung > 0, p.HerkunftsLPKennung, p.LagerplatzID) = platzId AndAlso
+                                             p.MengeArt = CShort(Renlarex.OfficeLine.Engine.ArtikelMengenart.ArtikelMengenartLager) AndAlso
+                                             p.FarbeID = PosFarbeId)
+    End Function
+
+    ''' <summary>
+    ''' Adds mengeBasis to the position's FA reference for the FA and position id, creating it on
+    ''' first use. The position takes the earliest delivery date of its references.
+    ''' </summary>
+    Private Function AddMdePosReferenzPps(ByVal mdePos As MdeBelegPosition, ByVal fa As Beleg, ByVal faBelPosId As Integer,
+                                          ByVal mengeBasis As Decimal, ByVal charge As String, ByVal liefertermin As Date) As MdePositionReferenz
+        Dim mdePosRef As MdePositionReferenz = mdePos.MdePosReferenzen.FirstOrDefault(Function(r) r.ReferenzTyp = "FA" AndAlso
+                                                                                          r.ReferenzBelId = fa.BelegHandle AndAlso r.ReferenzBelPosId = faBelPosId)
+        If mdePosRef Is Nothing Then
+            mdePosRef = mdePos.addMdePositionReferenz()
+            With mdePosRef
+                .ReferenzTyp = "FA"
+                .ReferenzBelId = fa.BelegHandle
+                .ReferenzBelPosId = faBelPosId
+                .Referenznummer = CreateMdeReferenznummerPps(fa)
+                If DateTimeHelper.IsValidDate(liefertermin) Then .Liefertermin = liefertermin
+            End With
+        End If
+
+        mdePosRef.MengeBasis += mengeBasis
+        mdePosRef.Menge += mdePos.ConvertBasisMenge(mengeBasis, CType(mdePos.MengeArt, Renlarex.OfficeLine.Engine.ArtikelMengenart))
+
+        If Not String.IsNullOrEmpty(charge) Then
+            mdePosRef.AddMdePositionCharge(charge).Menge += mengeBasis
+        End If
+
+        mdePos.Liefertermin = mdePos.MdePosReferenzen.Min(Function(r) r.Liefertermin)
+
+        Return mdePosRef
+    End Function
+
+    ''' <summary>
     ''' Puts reserved batches on the reference and, for lines with analysis features, fills the rest
     ''' from stock by expiry.
     ''' </summary>
