@@ -35,7 +35,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
             'Performanceverbesserung: alle orinal Mengen kalkulieren
             For Each lpos As LagerPosition In pos.Lagerplatz
                 'NICHT aufrunden!!! Rundungsverluste. Lieber Lagermenge/ Lagermaßeinheit der Belegposition > 1 liegen lassen
-                lpos.Menge = pos.GetMengenCalculator.GetMenge(lpos.MengeBasis, ArtikelMengenart.MengeLager, False)
+                lpos.Menge = pos.GetMengenCalculator.GetMenge(lpos.MengeBasis, belnetor.Shared.FromSage.ArtikelMengenart.MengeLager, False)
             Next
 
             ' With no location at all, one location carries the full base quantity, so the sum

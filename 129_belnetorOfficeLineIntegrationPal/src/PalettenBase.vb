@@ -23,6 +23,14 @@ Public Class PalettenCollectionBase
             Add(p)
         Next
     End Sub
+
+    Public Sub New()
+    End Sub
+
+    ''' <summary>As 015 and 016 create it: man's pallets belonging to parent (Nothing: none), problems reported to errors; the
+    ''' base keeps only the pallets (019's PalettenCollection keeps man, parent and errors).</summary>
+    Public Sub New(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal parent As Object, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo)
+    End Sub
 End Class
 
 Public Class PalettePositionenCollectionBase

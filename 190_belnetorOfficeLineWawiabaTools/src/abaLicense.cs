@@ -32,12 +32,12 @@ namespace belnetor.OfficeLine.Wawi.abaTools
         public int nDemoTageBenutzt { get; private set; }
         public LicAdresse oAdresse { get; } = new LicAdresse();
 
-        public bool bInit(Mandant man, short securityApp, string securityAppName, short versionMajor, short versionMinor, short revision,
-                          short demoDays, bool client, bool lightVersion, string deviceLicenseName, LicErrorCollection errors)
+        public bool bInit(Mandant man, int securityApp, string securityAppName, int versionMajor, int versionMinor, int revision,
+                          int demoDays, bool client, bool lightVersion, string deviceLicenseName, LicErrorCollection errors)
         {
             errors = errors ?? new LicErrorCollection();
             sSoftwareName = securityAppName;
-            nSoftwareId = securityApp;
+            nSoftwareId = (short)securityApp;
             nDemoTageMax = demoDays;
             _initialized = true;
             _valid = false;

@@ -724,6 +724,7 @@ CREATE TABLE ELBELORKontokorrent (
     USER_MdeMemo varchar(max) NULL,
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
+    Kreditlimit decimal(21,8) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kto, Mandant)
 )

@@ -21,18 +21,18 @@ namespace belnetor.Sage100.Integration.Data
 
         public static IDbTransaction RealTransaction(this GenericDevice device) => device.ConnectionAdoNet.RealTransaction;
 
-        public static IEnumerable<T> Query<T>(this GenericDevice device, string sql, object param = null, bool buffered = true, int? commandTimeout = null)
-            => typeof(UserDefinedFieldEntityBase).IsAssignableFrom(typeof(T)) ? QueryWithUserFields<T>(device, sql, param, buffered, commandTimeout)
-                : device.RealConnection().Query<T>(sql, param, device.RealTransaction(), buffered, commandTimeout);
+        public static IEnumerable<T> Query<T>(this GenericDevice device, string sql, object param = null, bool buffered = true, int? commandTimeout = null, CommandType? commandType = null)
+            => typeof(UserDefinedFieldEntityBase).IsAssignableFrom(typeof(T)) ? QueryWithUserFields<T>(device, sql, param, buffered, commandTimeout, commandType)
+                : device.RealConnection().Query<T>(sql, param, device.RealTransaction(), buffered, commandTimeout, commandType);
 
         public static T QueryFirstOrDefault<T>(this GenericDevice device, string sql, object param = null, int? commandTimeout = null)
             => typeof(UserDefinedFieldEntityBase).IsAssignableFrom(typeof(T)) ? QueryWithUserFields<T>(device, sql, param, true, commandTimeout).FirstOrDefault()
                 : device.RealConnection().QueryFirstOrDefault<T>(sql, param, device.RealTransaction(), commandTimeout);
 
         /// <summary>An entity with user-defined fields gets them filled from the columns of the same name (109's QueryWithUserFields, which needs new()).</summary>
-        private static IEnumerable<T> QueryWithUserFields<T>(GenericDevice device, string sql, object param, bool buffered, int? commandTimeout)
+        private static IEnumerable<T> QueryWithUserFields<T>(GenericDevice device, string sql, object param, bool buffered, int? commandTimeout, CommandType? commandType = null)
             => (IEnumerable<T>)typeof(DapperIntegration).GetMethod(nameof(DapperIntegration.QueryWithUserFields)).MakeGenericMethod(typeof(T))
-                .Invoke(null, new object[] { device.RealConnection(), sql, param, device.RealTransaction(), buffered, commandTimeout, null });
+                .Invoke(null, new object[] { device.RealConnection(), sql, param, device.RealTransaction(), buffered, commandTimeout, commandType });
 
         public static T QuerySingleOrDefault<T>(this GenericDevice device, string sql, object param = null, int? commandTimeout = null)
             => device.RealConnection().QuerySingleOrDefault<T>(sql, param, device.RealTransaction(), commandTimeout);

@@ -71,6 +71,8 @@ namespace belnetor.Shared.FromSage
         Bedarfsmenge = Lagermenge,
         // names of the MDE pallets (078): production orders and reservations count in the stock unit
         EINHEIT = Lagermenge,
-        OE = Lagermenge
+        OE = Lagermenge,
+        // name of the MDE converter (015): the stock quantity of a storage place
+        MengeLager = Lagermenge
     }
 }

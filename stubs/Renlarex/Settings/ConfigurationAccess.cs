@@ -30,6 +30,20 @@ namespace Renlarex.Settings.OfficeLine.ConfigurationService
                 SetValue(bs < 0 ? string.Empty : name.Substring(0, bs), bs < 0 ? name : name.Substring(bs + 1), line.Substring(eq + 1).Trim());
             }
         }
+
+        // the forms with an application (registry place) that 015 calls; like QueryValue the store has one place for all
+        public string QueryValueString(string section, string key, string defaultValue, string application) => QueryValueString(section, key, defaultValue);
+        public void SetValue(string section, string key, object value, string application) => SetValue(section, key, value);
+
+        /// <summary>The names of the values in <paramref name="section"/>.</summary>
+        public string[] EnumValue(string section, string application)
+        {
+            var prefix = Key(section, string.Empty);
+            var names = new List<string>();
+            foreach (var k in _values.Keys)
+                if (k.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) && k.IndexOf('\\', prefix.Length) < 0) names.Add(k.Substring(prefix.Length));
+            return names.ToArray();
+        }
     }
 
     public static class ConfigurationAccess

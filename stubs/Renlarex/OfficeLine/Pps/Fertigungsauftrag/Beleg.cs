@@ -363,5 +363,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             if (mitUnterbaugruppen) foreach (var b in Belege) b.Reaktivieren(false, mitTransaktion, silent);
             return true;
         }
+
+        /// <summary>A sub-assembly order: its demand comes from a material position of another production order (015).</summary>
+        public bool IstUnterfertigungsauftrag => VerursacherTyp == Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher.FertigungsauftragPosition;
 }
 }

@@ -99,6 +99,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
             return string.Join(",", list);
         }
 
+        /// <summary>As above; the flag that 015 passes (True) changes nothing in the stand-in.</summary>
+        public string RechnungsbelegeGleichgewichtsstatistik(Mandant man, Erfassungsart erfassungsart, GleichgewichtsstatistikWirkung wirkung, bool flag)
+            => RechnungsbelegeGleichgewichtsstatistik(man, erfassungsart, wirkung);
+
         /// <summary>Codes of the document types matching the filter (a WHERE clause over the type table).</summary>
         public static List<string> BelegartenList(Mandant man, Erfassungsart erfassungsart, string filter, bool mitLeerzeile, bool mitBezeichnung, string sortierung)
         {

@@ -743,5 +743,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Versand { get; set; } = string.Empty;
         public bool XmlExport { get; set; }
         public bool XmlIstExportiert { get; set; }
+
+        /// <summary>Tax codes of the positions for taxation and EU country; the stand-in keeps the tax codes, as RefreshMehrwertsteuer (015).</summary>
+        public void RefreshSteuercode(short besteuerung, string euLand) { }
     }
 }

@@ -56,12 +56,16 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public string Artikelgruppe { get; set; } = string.Empty;
         public string Hauptartikelgruppe { get; set; } = string.Empty;
         public string Vaterartikelgruppe { get; set; } = string.Empty;
-        public decimal MengeBasisLoad => MengeBasis;
+        private decimal? _mengeBasisLoad;
+        public decimal MengeBasisLoad { get => _mengeBasisLoad ?? MengeBasis; set => _mengeBasisLoad = value; }
         // the replenishment time of the component (173 keeps it here)
         public short Kontocode { get; set; }
 
         /// <summary>Sets the stock places from the bin proposals of the component, as BelegPosition.SetLagerplatzzuordnung (173).</summary>
         public void SetLagerplatzzuordnung()
             => Lagerplatz = BelegPosition.Lagerzuordnen(Parent.Parent.Mandant, Artikelnummer, AuspraegungsHandle, MengeBasis, Parent.Erfassungsart);
+
+        /// <summary>The stock places as loaded, as BelegPosition.LagerplatzLoad (015 resets them).</summary>
+        public LagerPositionCollection LagerplatzLoad { get; set; } = new LagerPositionCollection();
     }
 }

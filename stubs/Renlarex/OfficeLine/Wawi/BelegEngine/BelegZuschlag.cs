@@ -27,5 +27,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public Beleg Beleg { get; }
         public decimal StaffelWert { get; set; }
         public decimal Steuerbetrag { get; set; }
+
+        /// <summary>Recalculates the surcharge after its amount changed: the internal amount follows it; the stand-in keeps the tax (015).</summary>
+        public void Refresh(bool mitSteuer) => ZuschlagsbetragIntern = Zuschlagsbetrag;
     }
 }
