@@ -5,6 +5,7 @@ Imports Renlarex.OfficeLine.Wawi.BelegEngine
 Imports Renlarex.OfficeLine.Shared
 Imports Renlarex.OfficeLine.Wawi.Basic
 Imports Renlarex.OfficeLine.Wawi.Tools
+Imports BelegErfassungsart = Renlarex.OfficeLine.Wawi.Tools.BelegerfassungsArt
 
 Imports belnetor.OfficeLine.Integration
 Imports belnetor.OfficeLine.Integration.Paletten
