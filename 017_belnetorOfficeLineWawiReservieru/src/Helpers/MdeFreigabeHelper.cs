@@ -19,6 +19,9 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using belnetor.Sage100.Integration.Reservierung.Helper;
 using belnetor.Sage100.Integration.Reservierung.Items;
 using Renlarex.OfficeLine.Shared.Tools;
+// the Abf documents (Wawi), not the production orders of Pps.Fertigungsauftrag
+using Beleg = Renlarex.OfficeLine.Wawi.BelegEngine.Beleg;
+using BelegPosition = Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition;
 
 namespace belnetor.OfficeLine.Wawi.Reservierungen.Mde.Helpers
 {
