@@ -465,7 +465,11 @@ namespace belnetor.Mde
     {
         None = 0,
         View = 1,
-        Table = 2
+        Table = 2,
+        // names of the MDE release (075): no source, a view, the auto-release table abaMdeAutoFreigabe
+        Keine = None,
+        Sicht = View,
+        AutoFreigabe = Table
     }
 
     /// <summary>

@@ -47,6 +47,8 @@ namespace belnetor.Mde {
 			MdeProduktion = mobileDatenerfassungProduktion,
 			MDEProduktion = mobileDatenerfassungProduktion,
 			SecurityAppsMDEPPS = mobileDatenerfassungProduktion,
+			// name of the MDE release (075)
+			MobileDataEntry = mobileDatenerfassung,
 		}
 
 		/// <summary>

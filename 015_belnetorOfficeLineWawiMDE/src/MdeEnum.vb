@@ -262,6 +262,8 @@ Public Class MdeEnum
 		MDE_BELEGFREIGABE_PPS_MODE_PPS_ALLE = 5
 
 		MDE_BELEGFREIGABE_PPS_MODE_PPS_TO_EINKAUF = 6
+		' name of the MDE release (075): the whole production order document
+		Gesamtbeleg = MDE_BELEGFREIGABE_PPS_MODE_PPS
 	End Enum
 
 	''' <summary>Steuerrung, welche Mengen freigegeben werden sollen. Diese iProp gilt für BELEGFREIGABE_PPS_MODE_PPS_TO_LAGER, BELEGFREIGABE_PPS_MODE_PPS_VERLADUNG_VK und BELEGFREIGABE_PPS_MODE_PPS_ALLE. </summary>
@@ -889,6 +891,8 @@ Public Class MdeEnum
 		Sollbeleg
 		' name of MdeBuildAbfBelege (015)
 		NichtFortsetzen = None
+		' name of the MDE release (075): continue on the picking process of the Abf document
+		Abf = Vorgang
 	End Enum
 
 #End Region

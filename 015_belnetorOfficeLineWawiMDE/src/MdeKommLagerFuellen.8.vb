@@ -41,6 +41,8 @@ Partial Public Class MdeKommLagerFuellen
         MdeKommLagerplatzZuordnungsartManuell = 0
         ''' <summary>Der Hauptlagerplatz aus dem Artikellager</summary>
         MdeKommLagerplatzZuordnungsartHauptlagerplatzArtikel = 1
+        ' name of the MDE release (075): target site, zone and storage from the picking-store settings
+        ZiellagerEinstellungenVerwenden = 2
     End Enum
 
     Public Enum MdeKommissionierlagerChargenMode
@@ -51,6 +53,9 @@ Partial Public Class MdeKommLagerFuellen
     Public Enum MdeKommLagerSollbelegLagerposMode
         LagerposModeKumuliert = 0
         LagerposModeDetailliert = 1
+        ' names of the MDE release (075)
+        SummarizePositions = LagerposModeKumuliert
+        AddPositions = LagerposModeDetailliert
     End Enum
 #End Region
 

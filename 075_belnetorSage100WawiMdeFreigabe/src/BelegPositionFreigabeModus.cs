@@ -7,6 +7,9 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe
         : short
     {
         AlleBelegPositionen = 0,
-        SelektierteBelegPositionen = 1
+        SelektierteBelegPositionen = 1,
+        // names of the release macros (077) and the release tasks (006)
+        KompletteBelege = AlleBelegPositionen,
+        MitPositionen = SelektierteBelegPositionen
     }
 }

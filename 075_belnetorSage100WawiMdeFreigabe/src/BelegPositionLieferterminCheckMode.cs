@@ -18,6 +18,8 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe
         /// <summary>
         /// Prüfung auf LT im Datumsbereich der Freigabe (mit Meldung + Verarbeitungs-Stopp)
         /// </summary>
-        FreigabeLieferterminByDate = 2
+        FreigabeLieferterminByDate = 2,
+        // name of the release macro (077)
+        No = NoCheck
     }
 }

@@ -8,6 +8,10 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe
     {
         None = 0,
         BelegSpeichern = 1,
-        FreigabeJob = 2
+        FreigabeJob = 2,
+        // names of the release macros (077) and the release tasks (006)
+        KeineAutomatik = None,
+        Zwischenspeicher = BelegSpeichern,
+        FreigabeTrySemaphore = FreigabeJob
     }
 }

@@ -13,9 +13,8 @@ using System.Linq;
 
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.IntegrationMds;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 using belnetor.Mde;
-using belnetor.Sage100.Wawi.Mde.Freigabe.Objects;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.OfficeLine.Wawi.Basic;
 
@@ -37,7 +36,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
             _converter = new MdeBelegConverterVersandVk();
             // A reference type of "VK" maps to delivery capture; every other value maps to goods
             // receipt.
-            _converter.Initialize(Mandant, DateFunctions.ManJahr, "", mdeBuildFreigabeConfig.ReferenzTypShortValue == "VK" ? Erfassungsart.Lieferung : Erfassungsart.Wareneingang, mdeBuildFreigabeConfig.AutoFreigabeMode, true, new Message(), Errors);
+            _converter.Initialize(Mandant, DateFunctions.ManJahr, "", mdeBuildFreigabeConfig.ReferenzTypShortValue == "VK" ? Erfassungsart.Lieferung : Erfassungsart.Wareneingang, (MdeEnum.MDE_BELEGFREIGABE_AUTO_IMPORT_MODES)mdeBuildFreigabeConfig.AutoFreigabeMode, true, new Message(), Errors);
         }
 
         public override void BelegFreigabe(MdeFreigabeKey mdeFreigabeKey)
@@ -71,7 +70,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
                     var belPosIds = GetFreigabeBelPosIds(belId, mdeFreigabeKey.BelPosIdList);
 
                     _converter.BelegFreigabeAbf(belId,
-                    MdeBuildFreigabeConfig.PositionFreigabeMode,
+                    (MdeEnum.MDE_BELEGFREIGABE_POS_MODES)MdeBuildFreigabeConfig.PositionFreigabeMode,
                     belPosIds,
                     belId.Split(',').Length > 1,
                         mdeFreigabeKey.MdeUserDestination);

@@ -10,7 +10,6 @@ using System.Linq;
 
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.IntegrationMds;
 using belnetor.Mde;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using MdeBeleg = belnetor.OfficeLine.Wawi.MDE.MdeBeleg;

@@ -7,6 +7,7 @@ using belnetor.Sage100.Wawi.Mde.Freigabe.Helpers;
 using belnetor.Shared;
 using belnetor.Shared.Data;
 using Renlarex.Core.Tools;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.Basic;
@@ -15,6 +16,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using DbAccess = Renlarex.OfficeLine.Data;
+using LagerHelper = belnetor.OfficeLine.Wawi.MDE.LagerHelper;
 
 namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
 {

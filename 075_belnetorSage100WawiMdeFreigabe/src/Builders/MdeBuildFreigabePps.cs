@@ -12,14 +12,10 @@ using System.Linq;
 
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.IntegrationMds;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 using belnetor.Mde;
-using belnetor.Sage100.Wawi.Mde.Freigabe.Objects;
-using MDEConverter.PPSBasisDatenErstellen.Objects;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Renlarex.OfficeLine.Wawi.Basic;
-using belnetor.Sage100.Wawi.Mde.Freigabe.Tools;
-using belnetor.Sage100.Wawi.Mde.Freigabe.PPSFreigabe.Erstellen;
 
 
 namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
@@ -37,7 +33,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
             base.Initialize(man, mdeBuildFreigabeConfig);
 
             _converter = new MdeBelegConverterPps();
-            _converter.Initialize(Mandant, DateFunctions.ManJahr, "", Erfassungsart.keine, mdeBuildFreigabeConfig.AutoFreigabeMode, true, new Message(), Errors);
+            _converter.Initialize(Mandant, DateFunctions.ManJahr, "", Erfassungsart.keine, (MdeEnum.MDE_BELEGFREIGABE_AUTO_IMPORT_MODES)mdeBuildFreigabeConfig.AutoFreigabeMode, true, new Message(), Errors);
         }
 
         public override void BelegFreigabe(MdeFreigabeKey mdeFreigabeKey)
@@ -61,7 +57,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
                     // selection still comes from the configuration.
                     _converter.BelegFreigabePps2(belId,
                         MdeEnum.MDE_BELEGFREIGABE_PPS_MODES.Gesamtbeleg,
-                        MdeBuildFreigabeConfig.PositionFreigabeMode,
+                        (MdeEnum.MDE_BELEGFREIGABE_POS_MODES)MdeBuildFreigabeConfig.PositionFreigabeMode,
                         belPosIds,
                         belId.Split(',').Length > 1,
                         mdeFreigabeKey.MdeUserDestination);

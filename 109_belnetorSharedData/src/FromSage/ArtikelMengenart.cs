@@ -73,6 +73,8 @@ namespace belnetor.Shared.FromSage
         EINHEIT = Lagermenge,
         OE = Lagermenge,
         // name of the MDE converter (015): the stock quantity of a storage place
-        MengeLager = Lagermenge
+        MengeLager = Lagermenge,
+        // name of the MDE release (075): the stock unit of a picking-store movement
+        lagerbewegung = Lagermenge
     }
 }

@@ -23,6 +23,8 @@ namespace Renlarex.Core.MultiUser
         /// <summary>Exclusive; a second holder fails at once.</summary>
         ExclusiveWithoutWait = 6,
         WriteExclusive = Exclusive,
+        // the name the MDE release (075) uses for a document lock while writing
+        OnWrite = Exclusive,
         // names of the MDE release (015): the document lock that fails at once, the lock of a log job being archived
         ExclusiveNoWait = ExclusiveWithoutWait,
         LOCK_MODE_ARCHIVE = Exclusive,

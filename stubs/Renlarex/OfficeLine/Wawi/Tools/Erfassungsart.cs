@@ -24,6 +24,8 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Eink = Einkauf,
         Ausg = Verkauf,
         Keine = 0,
+        // name of the MDE release (075): production has no sales/purchase kind
+        keine = Keine,
         // quick goods receipt of the production order interface (173): a purchase document
         Schnelleinbuchung = Einkauf,
         // names of the quick article entry (139): no kind, sales pre-invoicing capture, purchase order capture
