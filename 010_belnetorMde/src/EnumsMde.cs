@@ -51,7 +51,9 @@ namespace belnetor.Mde
         Add = Standard,
         // names of 078 (SollBelegeHandler): the document as captured / its history
         Blank = Standard,
-        History = Historie
+        History = Historie,
+        // name of the MDE jobs (076): no copy before deleting
+        All = None
     }
 
     public static class UserFields

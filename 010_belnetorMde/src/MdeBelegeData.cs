@@ -44,7 +44,7 @@ namespace belnetor.Mde
         /// Reads uncommitted data. When machineId is empty, the machine of the loaded header is
         /// used for the dependent tables.
         /// </summary>
-        public static MdeBeleg Get(IDbConnection conn, IDbTransaction trans, short manId, int sessionId, string machineId, long mdeBelId, TableMode tableMode)
+        public static MdeBeleg Get(IDbConnection conn, IDbTransaction trans, short manId, int sessionId, string machineId, long mdeBelId, TableMode tableMode = TableMode.Standard)
         {
             string sql = "select * from " + GetModeTable(tableMode) + " with (readuncommitted) where " + _clause;
             var beleg = conn.QueryWithUserFieldsFirstOrDefault<MdeBeleg>(sql, new { Mandant = manId, SessionId = sessionId, MachineId = machineId, MdeBelId = mdeBelId }, trans);
@@ -156,7 +156,7 @@ namespace belnetor.Mde
         /// unchanged for at least errorResetMinutesWait, with non-zero status, unprocessed and not
         /// order documents.
         /// </summary>
-        public static void ClearError(IDbConnection conn, IDbTransaction trans, short manId, string benutzerStatus, short errorResetMinutes, short errorResetMinutesWait, TableMode tableMode)
+        public static void ClearError(IDbConnection conn, IDbTransaction trans, short manId, string benutzerStatus, short errorResetMinutes, short errorResetMinutesWait, TableMode tableMode = TableMode.Standard)
         {
             string sql = "select Mandant, SessionId, MachineId, MdeBelId from " + GetModeTable(tableMode) + " with (readuncommitted) where Mandant = @Mandant " +
                         "and Belegdatum >= DateAdd(Minute, @errorResetMinutes * -1, GetDate()) " +

@@ -41,7 +41,7 @@ namespace belnetor.Mde
             }
             return TableMdeRueckmeldungen;
         }
-        public static MdeRueckmeldung Get(IDbConnection conn, IDbTransaction trans, Int16 manId, Int64 mdeRueckmeldungID, string machineId, int referenzBelID, int referenzBelPosID, TableMode tableMode)
+        public static MdeRueckmeldung Get(IDbConnection conn, IDbTransaction trans, Int16 manId, Int64 mdeRueckmeldungID, string machineId, int referenzBelID, int referenzBelPosID, TableMode tableMode = TableMode.Standard)
         {
             // IstZeit is seconds between start and end scaled by Leistungsgrad, e.g. 600 s at 0.5
             // gives 300; null if either time or Leistungsgrad is null.
@@ -138,7 +138,7 @@ namespace belnetor.Mde
             var sql = SqlBuilder.GetSqlUpsertString<MdeRueckmeldung>(conn, trans, table, _clause, null, _ignoreProperties, true);
             conn.Execute(sql, item, trans);
         }
-        public static void Delete(IDbConnection conn, IDbTransaction trans, MdeRueckmeldung item, TableMode tableMode)
+        public static void Delete(IDbConnection conn, IDbTransaction trans, MdeRueckmeldung item, TableMode tableMode = TableMode.Standard)
         {
             string sql = $"delete from {GetModeTable(tableMode)} where Mandant = @Mandant and MDERueckmeldungID = @MDERueckmeldungID and MachineID = @MachineId and ReferenzBelID = @ReferenzBelID and ReferenzBelPosID = @ReferenzBelPosID;";
             conn.Execute(sql, item, trans);
@@ -165,7 +165,7 @@ namespace belnetor.Mde
         /// at least errorResetMinutesWait minutes old are taken. The reset always targets the live
         /// table, whatever tableMode was read.
         /// </summary>
-        public static void ClearError(IDbConnection conn, IDbTransaction trans, Int16 manId, string benutzerStatus, Int16 errorResetMinutes, Int16 errorResetMinutesWait, TableMode tableMode)
+        public static void ClearError(IDbConnection conn, IDbTransaction trans, Int16 manId, string benutzerStatus, Int16 errorResetMinutes, Int16 errorResetMinutesWait, TableMode tableMode = TableMode.Standard)
         {
             string sql = $"select * from {GetModeTable(tableMode)} with (readuncommitted) where Mandant = @Mandant and DatumZeitEnde >= @DatumZeitEnde and isnull(StatusDatum, DatumZeitEnde) <= DateAdd(Minute, @errorResetMinutesWait * -1, GetDate()) and isnull(FaRueckMeldungID, 0) = 0 and isnull([Status], 0) != 0";
             var items = conn.Query<MdeRueckmeldung>(sql, new { Mandant = manId, DatumZeitEnde = DateTime.Now.Date.AddMinutes(errorResetMinutes * -1), errorResetMinutesWait = errorResetMinutesWait }, trans, true);

@@ -17,6 +17,9 @@ namespace belnetor.Sage100.Wawi.Mde
 {
     public static class BasicFunctions
     {
+        /// <summary>Whether the pallet (RVB) assemblies are there (BuildEngineFactory of 029).</summary>
+        public static bool HasRVB() => belnetor.Sage100.Integration.BuildEngine.BuildEngineFactory.HasRVB();
+
         /// <summary>
         /// Reports whether the RENROZO pallet assembly is deployed beside this assembly; only the
         /// file's presence is checked, it is not loaded.

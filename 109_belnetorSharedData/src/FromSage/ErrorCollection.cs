@@ -28,7 +28,7 @@ namespace belnetor.Shared.FromSage
         public void AppendError(int number, string description) => Add(new ErrorItem { Number = number, Desctioption = description });
         public void AppendWarning(int number, string description) => Add(new ErrorItem { Number = number, Desctioption = description, IsWarning = true });
         /// <summary>The exception's message, with the inner exceptions' messages and the stack trace as detail when asked.</summary>
-        public void AddException(Exception ex, bool withInner, bool withStackTrace) => Add(new ErrorItem
+        public void AddException(Exception ex, bool withInner = true, bool withStackTrace = false) => Add(new ErrorItem
         {
             Desctioption = ex.Message + (withInner && ex.InnerException != null ? Environment.NewLine + ex.InnerException.Message : ""),
             Datail = withStackTrace ? ex.StackTrace : null,

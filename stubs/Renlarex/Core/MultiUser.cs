@@ -25,6 +25,8 @@ namespace Renlarex.Core.MultiUser
         WriteExclusive = Exclusive,
         // the name the MDE release (075) uses for a document lock while writing
         OnWrite = Exclusive,
+        // the name the MDE jobs (076) use: take the lock only when free, else fail at once
+        TestExclusif = ExclusiveWithoutWait,
         // names of the MDE release (015): the document lock that fails at once, the lock of a log job being archived
         ExclusiveNoWait = ExclusiveWithoutWait,
         LOCK_MODE_ARCHIVE = Exclusive,

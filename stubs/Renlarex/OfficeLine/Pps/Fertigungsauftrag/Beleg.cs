@@ -38,6 +38,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public decimal IstMenge { get; set; }
         public bool IstAktiv { get; set; }
         public bool IstBeendet { get; set; }
+        /// <summary>The user who created the order (AngelegtVon).</summary>
+        public string AngelegtVon { get; set; } = string.Empty;
         public BelegPositionCollection Positionen { get; } = new BelegPositionCollection();
         /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
         public List<Beleg> Belege { get; } = new List<Beleg>();
@@ -169,6 +171,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 IstMenge = r.GetDecimal("Istmenge");
                 IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
                 IstBeendet = r.GetDBBoolean("IstBeendet");
+                AngelegtVon = r.GetString("AngelegtVon");
                 IstBegonnen = !ConversionHelper.IsNullValue(r["IstBegonnen"]) && r.GetDBBoolean("IstBegonnen");
                 IstEingelastet = !ConversionHelper.IsNullValue(r["IstEingelastet"]) && r.GetDBBoolean("IstEingelastet");
                 Belegjahr = ConversionHelper.ToInt16(r["Belegjahr"]);
