@@ -51,7 +51,9 @@ namespace belnetor.Mde
         Add = Standard,
         // names of 078 (SollBelegeHandler): the document as captured / its history
         Blank = Standard,
-        History = Historie
+        History = Historie,
+        // name of the MDE jobs (076): no copy before deleting
+        All = None
     }
 
     public static class UserFields
@@ -465,7 +467,11 @@ namespace belnetor.Mde
     {
         None = 0,
         View = 1,
-        Table = 2
+        Table = 2,
+        // names of the MDE release (075): no source, a view, the auto-release table abaMdeAutoFreigabe
+        Keine = None,
+        Sicht = View,
+        AutoFreigabe = Table
     }
 
     /// <summary>
