@@ -993,8 +993,18 @@ Public Class MdeEnum
 		MdePositionsTypKommissionierungEnde = 1002
 		' name of the document import (121): a goods line
 		ALI_KZ_WARENPOS = MdePositionsTypArtikel
+		' names of the reservation release (017): the goods lines whose references it reads
+		Position = MdePositionsTypArtikel
+		Positionsdaten = MdePositionsTypArtikel
 	End Enum
 #End Region
+
+	''' <summary>Values of MdeBelegart.SollChargenModus / SollSeriennummernModus / SollVersandeinheitenModus, which the
+	''' MdeBelegarten functions return as Short (0 = the document type has no target entries of that kind); name of the
+	''' reservation release (017).</summary>
+	Public NotInheritable Class aoMdeSollModusTypen
+		Public Const Nicht_Vorhanden As Short = 0
+	End Class
 
 	''' <summary>Delivery-date check of the release (BehaviourConfiguration.CheckLieferterminMode, the numbers of 075's
 	''' BelegPositionLieferterminCheckMode): no check, message only, message and stop.</summary>

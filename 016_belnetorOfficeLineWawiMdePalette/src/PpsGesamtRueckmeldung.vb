@@ -57,7 +57,7 @@ Public Class PpsGesamtRueckmeldung
                     faBelId = CInt(IIf(MdeBeleg.FaBelID = -1, posRef.ReferenzBelId, MdeBeleg.FaBelID))
                     For Each mdePosRefPal As MdePositionRefPal In posRef.MdePosRefPaletten
                         If faBelId = 0 Then
-                            faBelId = CType(mdePosRefPal.Palette, Wawi.RVB.Paletten.Palette).ProdAuftragNummer
+                            faBelId = CType(mdePosRefPal.Palette, Wawi.RENROZO.Paletten.Palette).ProdAuftragNummer
                         End If
 
                         If _istKorrekturBuchung Then
@@ -241,7 +241,7 @@ Public Class PpsGesamtRueckmeldung
         End Try
     End Sub
 
-    Private Sub AddChargeToRueckmeldung(ByVal fm As Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung, ByVal chargen As Wawi.RVB.Paletten.ChargenCollection)
+    Private Sub AddChargeToRueckmeldung(ByVal fm As Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung, ByVal chargen As OfficeLine.Integration.ChargenCollection)
         ' With no batches, the confirmation's storage places are left unchanged.
         If chargen.Count > 0 Then
             ' lagerplatzpositionen setzen
@@ -265,7 +265,7 @@ Public Class PpsGesamtRueckmeldung
                 ' quantity to every place that has a positive base quantity.
                 lp.ChargenCollection = New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragCollection()
 
-                For Each ch As Wawi.RVB.Paletten.Charge In chargen
+                For Each ch As OfficeLine.Integration.Charge In chargen
                     lp.ChargenCollection.Add(New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag() With {.Charge = CType(ch, Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag).Charge, .Menge = CType(ch, Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag).Menge})
                 Next
             Next

@@ -354,7 +354,7 @@ namespace belnetor.OfficeLine.Wawi.Reservierungen.Mde.Helpers
                             mdePosRefNew.CopyValues(mdePosRef);
 
                             var mdePosRefChargeNew = mdePosRefNew.AddMdePositionCharge(mdePosRefCharge.Charge);
-                            mdePosRefChargeNew.CopyValues(mdePosRefCharge);
+                            mdePosRefChargeNew.CopyValues(mdePosRefCharge, false);
                             // The new reference and the new position both take the batch quantity
                             // as their base quantity. A batch of 4 out of a reserved 10 produces a
                             // position of 4, converted back into the position's quantity unit.

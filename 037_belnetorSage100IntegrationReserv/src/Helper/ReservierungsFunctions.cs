@@ -1139,5 +1139,19 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
                 throw;
             }
         }
+
+        /// <summary>
+        /// The release states a batch may have under the setting of allowed states (250209301 sales, 250209307
+        /// production), read as in Reservierung.FreigabeStatusAllowed: 0 released, 1 released + locked, 2 released +
+        /// locked + not yet sampled, 3 released + not yet sampled. Any other value allows every state (null).
+        /// </summary>
+        public static FreigabeStatus[] FreigabeStatusAllowed(int statusAllowedValue)
+        {
+            if (statusAllowedValue == 0) return new[] { FreigabeStatus.Freigegeben };
+            else if (statusAllowedValue == 1) return new[] { FreigabeStatus.Freigegeben, FreigabeStatus.Gesperrt };
+            else if (statusAllowedValue == 2) return new[] { FreigabeStatus.Freigegeben, FreigabeStatus.Gesperrt, FreigabeStatus.Unbeprobt };
+            else if (statusAllowedValue == 3) return new[] { FreigabeStatus.Freigegeben, FreigabeStatus.Unbeprobt };
+            else return null;
+        }
     }
 }

@@ -73,6 +73,8 @@ namespace belnetor.Shared.FromSage
         EINHEIT = Lagermenge,
         OE = Lagermenge,
         // name of the MDE converter (015): the stock quantity of a storage place
-        MengeLager = Lagermenge
+        MengeLager = Lagermenge,
+        // name of the reservation release (017): a production order position's quantity, in the stock unit
+        MengeBasis = Lagermenge
     }
 }

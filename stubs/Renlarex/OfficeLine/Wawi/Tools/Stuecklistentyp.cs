@@ -67,6 +67,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Baugruppe = Stueckliste,
         Einsatzfallmontage = Stueckliste,
         // name of the MDE sales converter (015): the production bill of materials
-        Fertigungsstuecklist = Stueckliste
+        Fertigungsstuecklist = Stueckliste,
+        // name of the reservation release (017): a customer's bill with nested component lines, searched like 037's
+        // Eigenstueckliste
+        KundenKD = Stueckliste
     }
 }
