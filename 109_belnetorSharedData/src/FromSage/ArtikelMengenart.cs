@@ -75,6 +75,8 @@ namespace belnetor.Shared.FromSage
         // name of the MDE converter (015): the stock quantity of a storage place
         MengeLager = Lagermenge,
         // name of the MDE release (075): the stock unit of a picking-store movement
-        lagerbewegung = Lagermenge
+        lagerbewegung = Lagermenge,
+        // name of the reservation release (017): a production order position's quantity, in the stock unit
+        MengeBasis = Lagermenge
     }
 }
