@@ -778,7 +778,7 @@ Public Class ExportHelper
 
             ' Reads the transport units already stored on the master pallets of this document.
             ' Only whether any exist is used.
-            Dim SQL As String = "SELECT DISTINCT Transporteinheit"
+            Dim SQL As String = "SELECT DISTINCT abaPaletten.Transporteinheit"
             SQL &= " FROM abaPaletten WITH(ReadUncommitted)"
             SQL &= " INNER JOIN $TBL_EKVK_PALETTEN$ WITH(ReadUncommitted)"
             SQL &= " On abaPaletten.Mandant = $TBL_EKVK_PALETTEN$.Mandant "

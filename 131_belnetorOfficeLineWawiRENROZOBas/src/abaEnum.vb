@@ -37,7 +37,7 @@ Public Class abaEnum
     Public Const VAR_PROD_INTERNE_FA As String = "INTERNE_FA"
     Public Const VAR_PROD_BRARARIX As String = "BRARARIX"
     Public Const TABLE_FA_BELEGE_PPS As String = "ELBELORPpsBelege"
-    Public Const TABLE_FA_BELEGE_PPS_KEINE As String = "abaFertigungsauftraege"
+    Public Const TABLE_FA_BELEGE_PPS_KEINE As String = "abaPalettenFertigungsAuftraege"
 
     ' label types of the print spooler
     Public Const ETIKETTENTYP_SPOOLER_PALETTENETIKETT As String = "PAL"

@@ -2759,6 +2759,7 @@ CREATE TABLE ELBELORAnsprechpartner (
     Nachname varchar(255) NULL,
     Briefanrede varchar(255) NULL,
     EMail varchar(255) NULL,
+    Ansprechpartner varchar(255) NULL,
     PRIMARY KEY (Mandant, Nummer)
 )
 GO
@@ -3380,4 +3381,36 @@ GO
 ALTER TABLE ELBELORAdressen ADD PostZusatz varchar(255) NULL
 GO
 ALTER TABLE ELBELORAdressen ADD PostLand varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelege ADD Referenzzeichen varchar(255) NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD "Index" int NULL
+GO
+-- 019 (abaIFA): internal production orders and their components
+CREATE TABLE ELBELORIFAuftraege (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Bezeichnung1 varchar(255) NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeBasisEinheit varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID)
+)
+GO
+CREATE VIEW KHKIFAuftraege AS SELECT * FROM ELBELORIFAuftraege
+GO
+CREATE TABLE ELBELORIFAuftraegeStuecklisten (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Sortierung int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    MengeFaktor decimal(21,8) NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeBasisEinheit varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID, Sortierung)
+)
+GO
+CREATE VIEW KHKIFAuftraegeStuecklisten AS SELECT * FROM ELBELORIFAuftraegeStuecklisten
 GO

@@ -126,7 +126,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         /// <summary>Appends a bill-of-materials element for the article with the base quantity and returns it.</summary>
         public BelegStueckliste InitializeStuecklistenelement(string artikelnummer, int auspraegungsHandle, decimal mengeBasis)
         {
-            var element = new BelegStueckliste { Parent = this, Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle };
+            var element = new BelegStueckliste { Parent = this, Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle, Lagerplatz = new LagerPositionCollection() };
             Stueckliste.Add(element);
             return element;
         }
