@@ -4,6 +4,7 @@ Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Shared.Customizing
 Imports Renlarex.OfficeLine.Shared
 Imports belnetor.OfficeLine.Wawi.UI.Belege.Helper
+Imports TraceLog = belnetor.OfficeLine.Wawi.UI.Belege.Helper.TraceLog
 
 ''' <summary>
 ''' GARRITIX callback. Real work happens only for the MDE header and position build lists, matched by

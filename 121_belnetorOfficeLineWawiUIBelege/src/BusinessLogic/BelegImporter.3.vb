@@ -46,7 +46,7 @@ Namespace BusinessLogic
                         ' Batches match when both have no batch or both have the same batch ID. A
                         ' batch-less entry never matches a batched one.
                         Dim mdePosRefCh1 = mdePosRef.MdePosRefChargen.Where(Function(p) p.Charge Is Nothing AndAlso mdePosRefCh.Charge Is Nothing OrElse
-                                                                             p.Charge IsNot Nothing AndAlso mdePosRefCh.Charge IsNot Nothing AndAlso p.Charge.ID = mdePosRefCh.Charge.ID).FirstOrDefault()
+                                                                             p.Charge IsNot Nothing AndAlso mdePosRefCh.Charge IsNot Nothing AndAlso p.Charge = mdePosRefCh.Charge).FirstOrDefault()
 
                         If mdePosRefCh1 Is Nothing Then
                             mdePosRefCh1 = mdePosRef.AddMdePositionCharge(mdePosRefCh.Charge)
@@ -194,11 +194,11 @@ Namespace BusinessLogic
                             Dim mdePosRefCh1s = mdePosRef.MdePosRefChargen.Where(
                                 Function(p)
                                     Return If(p.Charge Is Nothing AndAlso mdePosRefCh.Charge Is Nothing OrElse
-                                              p.Charge IsNot Nothing AndAlso mdePosRefCh.Charge IsNot Nothing AndAlso p.Charge.ID = mdePosRefCh.Charge.ID, True, False)
+                                              p.Charge IsNot Nothing AndAlso mdePosRefCh.Charge IsNot Nothing AndAlso p.Charge = mdePosRefCh.Charge, True, False)
                                 End Function).ToList()
 
                             Dim mdePosRefCh1 = mdePosRefCh1s.Where(Function(p) p.Charge Is Nothing AndAlso mdePosRefCh.Charge Is Nothing OrElse
-                                                                   p.Charge IsNot Nothing AndAlso mdePosRefCh.Charge IsNot Nothing AndAlso p.Charge.ID = mdePosRefCh.Charge.ID).FirstOrDefault()
+                                                                   p.Charge IsNot Nothing AndAlso mdePosRefCh.Charge IsNot Nothing AndAlso p.Charge = mdePosRefCh.Charge).FirstOrDefault()
 
                             If mdePosRefCh1 IsNot Nothing Then
                                 mdePosRef.MdePosRefChargen.Remove(mdePosRefCh1)

@@ -18,6 +18,7 @@ Imports Renlarex.OfficeLine.Wawi.BelegEngine
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Imports belnetor.OfficeLine.Wawi.UI.Belege.Helper
+Imports TraceLog = belnetor.OfficeLine.Wawi.UI.Belege.Helper.TraceLog
 
 Namespace BusinessLogic
     Public Class BelegImporter

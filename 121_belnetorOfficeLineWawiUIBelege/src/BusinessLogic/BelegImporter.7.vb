@@ -2,6 +2,7 @@ Imports belnetor.OfficeLine.Wawi.UI.Basic
 Imports belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic
 Imports belnetor.OfficeLine.Wawi.UI.Basic.Helper
 Imports belnetor.OfficeLine.Wawi.UI.Belege.Helper
+Imports TraceLog = belnetor.OfficeLine.Wawi.UI.Belege.Helper.TraceLog
 Imports belnetor.OfficeLine.Wawi.MDE
 Imports Renlarex.OfficeLine.Wawi.Basic
 Imports Renlarex.OfficeLine.Wawi.BelegBasic
@@ -377,12 +378,12 @@ Namespace BusinessLogic
                              "Mengeart"
                             'nichts zu tun
                             Return True
-                        Case NameOf(MdeBelegPosition.Charge),
-                            NameOf(MdeBelegPosition.Verfallsdatum),
-                            NameOf(MdeBelegPosition.Seriennummer)
+                        Case NameOf(MdePositionRefCh.Charge),
+                            NameOf(MdePositionRefCh.Verfallsdatum),
+                            NameOf(MdePositionRefSn.Seriennummer)
                             'nichts zu tun
                             Return True
-                        Case NameOf(MdeBelegPosition.Versandeinheit)
+                        Case NameOf(MdePositionRefPal.Versandeinheit)
                             'nichts zu tun
                             Return True
                         Case "VaterVersandeinheit"

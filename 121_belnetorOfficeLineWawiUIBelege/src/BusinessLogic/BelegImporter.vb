@@ -12,6 +12,8 @@ Imports belnetor.OfficeLine.Wawi.UI.Basic
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.UI.Belege.DataAccess
 Imports belnetor.OfficeLine.Wawi.UI.Belege.Helper
+Imports TraceLog = belnetor.OfficeLine.Wawi.UI.Belege.Helper.TraceLog
+Imports PalettenIntegrationFactory = belnetor.OfficeLine.Wawi.MDE.PalettenIntegrationFactory
 Imports belnetor.OfficeLine.Wawi.UI.Basic.Helper
 Imports belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic
 Imports Renlarex.OfficeLine.Engine

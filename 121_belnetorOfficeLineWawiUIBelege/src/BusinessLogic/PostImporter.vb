@@ -4,6 +4,7 @@ Imports belnetor.OfficeLine.Wawi.UI.Basic.BusinessLogic
 Imports belnetor.OfficeLine.Wawi.UI.Basic.Helper
 Imports belnetor.OfficeLine.Wawi.UI.Belege.DataAccess
 Imports belnetor.OfficeLine.Wawi.UI.Belege.Helper
+Imports TraceLog = belnetor.OfficeLine.Wawi.UI.Belege.Helper.TraceLog
 Imports Renlarex.Core.Tools
 Imports Renlarex.OfficeLine.Data
 Imports Renlarex.OfficeLine.Engine
