@@ -35,11 +35,11 @@ Public Class GarritixHandler
                     ' The comparison ignores case because both names are upper-cased. A list
                     ' name that matches neither definition returns True.
                     Dim listName = context.Listname.ToUpper()
-                    If listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.BuildAbfBelege).ToUpper() Then
+                    If listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildAbfAfterInitBeleg).ToUpper() Then
                         Dim mdeContext = CType(context, GarritixContextMdeBuildAbf)
                         ok = EntryAfterInitBeleg(mdeContext)
 
-                    ElseIf listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.BuildAbfPos).ToUpper() Then
+                    ElseIf listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildAbfAfterAddPosition).ToUpper() Then
                         Dim mdeContext = CType(context, GarritixContextMdeBuildAbf)
                         ok = EntryAfterAddPosition(mdeContext)
 
