@@ -725,6 +725,8 @@ CREATE TABLE ELBELORKontokorrent (
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
     Kreditlimit decimal(21,8) NULL,
+    KostenStelle varchar(255) NULL,
+    KostenTraeger varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kto, Mandant)
 )

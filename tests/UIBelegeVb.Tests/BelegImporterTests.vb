@@ -15,6 +15,7 @@ Public Class BelegImporterTests
     Public Sub Import_LoadsTheFileAndStopsAtTheRefusedLicence()
         Dim file = NewFile()
         Dim man = Open(file)
+        Dim mdeBelege = CLng(Scalar(man, "SELECT COUNT(*) FROM abaMdeBelege"))
         Dim importdef As New UiImportDefinition()
         importdef.Initialize(man, UIEnum.SECURITY_APPS.UI_BELEGE, Nothing)
         Assert.True(importdef.Load("Lieferschein"), importdef.Errors.GetDescriptionSummary())
@@ -28,7 +29,7 @@ Public Class BelegImporterTests
         Assert.Equal(2L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaUIBelege WHERE ImportID = " & importer.ImportId)))
         Assert.Equal("A-100", Scalar(man, "SELECT Artikelnummer FROM abaUIBelege WHERE ImportID = " & importer.ImportId & " AND ID = 2"))
         Assert.Contains("Universal-Belegimport", importer.Errors.GetDescriptionSummary())
-        Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaMdeBelege WHERE MdeBelegkennzeichen = 'UIWE'")))
+        Assert.Equal(mdeBelege, CLng(Scalar(man, "SELECT COUNT(*) FROM abaMdeBelege")))
         Assert.Equal(0, importer.ImportedRecords)
     End Sub
 

@@ -34,7 +34,7 @@ INSERT INTO abaUIBelegeMapping (Mandant, ImportSpalte, ZielKlasse, ZielFeld, Bes
 VALUES (1, 'Empfaenger', 'MdeBeleg', 'Empfaenger', 'Lieferant', -1, -1, '', '')
 GO
 INSERT INTO abaUIBelegeMapping (Mandant, ImportSpalte, ZielKlasse, ZielFeld, Beschreibung, Sichtbar, Pflichtfeld, AlternativFelder, Optionen)
-VALUES (1, 'Referenznummer', 'MdeBeleg', 'Referenznummer', 'Lieferschein-Nr.', -1, 0, '', '')
+VALUES (1, 'Referenznummer', 'Beleg', 'Referenznummer', 'Lieferschein-Nr.', -1, 0, '', '')
 GO
 INSERT INTO abaUIBelegeMapping (Mandant, ImportSpalte, ZielKlasse, ZielFeld, Beschreibung, Sichtbar, Pflichtfeld, AlternativFelder, Optionen)
 VALUES (1, 'Artikelnummer', 'MdeBelegPosition', '<Code>', 'Artikel', -1, -1, '', 'Artikelnummer')
