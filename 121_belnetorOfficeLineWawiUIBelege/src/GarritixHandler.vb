@@ -4,6 +4,7 @@ Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Shared.Customizing
 Imports Renlarex.OfficeLine.Shared
 Imports belnetor.OfficeLine.Wawi.UI.Belege.Helper
+Imports TraceLog = belnetor.OfficeLine.Wawi.UI.Belege.Helper.TraceLog
 
 ''' <summary>
 ''' GARRITIX callback. Real work happens only for the MDE header and position build lists, matched by
@@ -34,11 +35,11 @@ Public Class GarritixHandler
                     ' The comparison ignores case because both names are upper-cased. A list
                     ' name that matches neither definition returns True.
                     Dim listName = context.Listname.ToUpper()
-                    If listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.BuildAbfBelege).ToUpper() Then
+                    If listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildAbfAfterInitBeleg).ToUpper() Then
                         Dim mdeContext = CType(context, GarritixContextMdeBuildAbf)
                         ok = EntryAfterInitBeleg(mdeContext)
 
-                    ElseIf listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.BuildAbfPos).ToUpper() Then
+                    ElseIf listName = MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildAbfAfterAddPosition).ToUpper() Then
                         Dim mdeContext = CType(context, GarritixContextMdeBuildAbf)
                         ok = EntryAfterAddPosition(mdeContext)
 
