@@ -21,6 +21,8 @@ namespace belnetor.RENROZO.Paletten
         // set by 078 from the MDE document type
         public bool PalettenLagerplatzAktualizieren { get; set; }
         public bool IstVerteiltePalettenZusammenfassen { get; set; }
+        // set by 097's shipping-unit screens: the quantities of a pallet may be changed
+        public bool IstMengePalettenAenderbar { get; set; }
 
         public void SetLagerWirkung(PalLagerwirkung lagerWirkung)
         {

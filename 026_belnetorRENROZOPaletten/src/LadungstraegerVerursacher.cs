@@ -13,6 +13,13 @@ namespace belnetor.RENROZO.Paletten
         // names of 078: computed by the manager (skipped) / taken over from the MDE document / given back to the place
         None = Automatisch,
         MdeBeleg = Lieferung,
-        Lagerplatz = Ruecklieferung
+        Lagerplatz = Ruecklieferung,
+        // names of 097: the warehouse delivers / the customer gives back; a lending movement's effect (135
+        // VerleihWirkung: none, lent to the recipient, taken back from the returner)
+        Lager = Lieferung,
+        Kunde = Ruecklieferung,
+        Keine = Automatisch,
+        Emfpaenger = Lieferung,
+        Rueckgeber = Ruecklieferung
     }
 }

@@ -15,6 +15,10 @@ namespace belnetor.RENROZO.Paletten
         // names of 078; AusEinlagernGegenbuchen: the units take the MDE document type's own stock effect
         NoAction = None,
         KeineAktion = None,
-        AusEinlagernGegenbuchen = 3
+        AusEinlagernGegenbuchen = 3,
+        // names of 097
+        Unbekannt = None,
+        Entnehmen = Entnahme,
+        Einlagern = Zugang
     }
 }

@@ -12,6 +12,10 @@ namespace belnetor.RENROZO.Paletten
     {
         public override string UserDefinedFieldsClassName => "abaPalette";
 
+        /// <summary>Values a screen keeps with the pallet between calls (not stored).</summary>
+        [SqlIgnoreProperty]
+        public System.Collections.Generic.Dictionary<string, object> Parameters { get; } = new System.Collections.Generic.Dictionary<string, object>();
+
         public short Mandant { get; set; }
         public long Versandeinheit { get; set; }
         public short Belegjahr { get; set; }
@@ -35,6 +39,10 @@ namespace belnetor.RENROZO.Paletten
         public bool IstVerarbeitet2Fertigmeldung { get; set; }
         // columns of abaPaletten the applicator import (094) sets
         public int? SchichtID { get; set; }
+        public short? Schichtart { get; set; }
+        public short? Schichtnummer { get; set; }
+        public string StatusBearbeiter { get; set; }
+        public DateTime? StatusDatum { get; set; }
         public string RFID { get; set; }
         public bool IstAnbruchPalette { get; set; }
         public string Langtext { get; set; }
@@ -70,6 +78,7 @@ namespace belnetor.RENROZO.Paletten
         public string LieferantMatchcode { get; set; }
         public string LieferantName1 { get; set; }
         public string LieferantName2 { get; set; }
+        public int? LieferantAdressNr { get; set; }
         public string LieferantAnrede { get; set; }
         public string LieferantZusatz { get; set; }
         public string LieferantStrasse { get; set; }

@@ -87,5 +87,8 @@ namespace belnetor.RENROZO.Paletten
 
             return true;
         }
+
+        // the form of 097
+        public void ForEach(System.Action<PalettePosItem> action) { foreach (var item in this.ToList()) action(item); }
     }
 }

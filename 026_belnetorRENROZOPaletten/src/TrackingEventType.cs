@@ -36,6 +36,11 @@ namespace belnetor.RENROZO.Paletten
         RueckmeldungArtikel = Produktion,
         // names of 078
         MDE = Mde,
-        ReferenceToInventurDetails = Inventur
+        ReferenceToInventurDetails = Inventur,
+        // names of 097: changes, deactivation and label prints from the shipping-unit master screen
+        ChangePalette = Manuell,
+        VersandeinheitBearbeitet = Manuell,
+        PaletteInaktiv = Manuell,
+        Drucken = Manuell
     }
 }

@@ -105,8 +105,8 @@ namespace belnetor.Sage100.Integration.Lager
         {
             var defaultChange = 100;
 
-            // The quantity is converted to the stock unit before adding; Istbestand is in that
-            // unit.
+            // The quantity is taken in the unit the stock is kept in (the base unit) before adding;
+            // Istbestand is in that unit.
             decimal basis = calc.GetMenge(menge.MengeBasis, ArtikelMengenart.Bestandseinheit);
             if (!ivPos.Istbestand.HasValue)
                 ivPos.Istbestand = 0M;

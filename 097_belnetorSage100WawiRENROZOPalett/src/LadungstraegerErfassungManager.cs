@@ -6,7 +6,6 @@ using System.Linq;
 
 using belnetor.RENROZO.Paletten;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Data.Extensions;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Integration.Extensions;
 using Renlarex.Core.Data;
@@ -363,7 +362,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData
 
                 // Master data is loaded fresh for each row, and only count, factor, calculation
                 // type and cause are taken from the dialog.
-                var ltaItem = LadungstraegerData.Get(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, boLTItem.Kennzeichen, ladungstraegertyp, string.Empty, 0, string.Empty);
+                var ltaItem = LadungstraegerData.Get(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, boLTItem.Kennzeichen, ladungstraegertyp);
                 ltaItem.Anzahl = boLTItem.Anzahl;
                 ltaItem.AnzahlFaktor = Conversion.ToInt32(boLTItem.Faktor);
                 ltaItem.Berechnungsart = (LadungstraegerBerechnungsart)boLTItem.Berechnung;

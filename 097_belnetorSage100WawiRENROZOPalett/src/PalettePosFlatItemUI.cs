@@ -44,5 +44,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData
         public string PalettePosKey { get => $"{Versandeinheit}::{Belegjahr}::{StID}"; }
 
         #endregion
+
+        /// <summary>The properties a row carries to and from its data container.</summary>
+        public System.Reflection.PropertyInfo[] GetProperties() => GetType().GetProperties();
     }
 }

@@ -117,10 +117,10 @@ namespace belnetor.Shared.Data
             return names.Length == 0 ? null : string.Join(", ", names);
         }
 
-        public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false, string readOnlyProperties = null)
+        public static string GetSqlInsertString(this object entity, string tableName, string addProperties = null, string ignoreProperties = null, bool cache = false, string readOnlyProperties = null, string outputColumn = null)
         {
-            // read-only columns (rowversion) are not written
-            ignoreProperties = IgnoreList(ignoreProperties, readOnlyProperties);
+            // read-only columns (rowversion) are not written, nor the column the database fills (outputColumn, 097)
+            ignoreProperties = IgnoreList(ignoreProperties, readOnlyProperties, outputColumn);
             if (cache)
             {
                 var cachedSql = _cache.Get(entity.GetType(), tableName + "_Insert");

@@ -63,6 +63,11 @@ namespace belnetor.Shared.Data
         UF_Feldtyp_FP = Numeric,
         PickList = Integer,
         ObjectAttribute = LongInteger,
-        DynamischeFelderkollektion = 10
+        DynamischeFelderkollektion = 10,
+        // names of 097: a one-line text; a choice list and a key field, both kept as Int32 (distinct: 097 switches on
+        // them beside Integer and Int)
+        TextLine = Text,
+        List = 11,
+        Key = 12
     }
 }

@@ -3381,3 +3381,32 @@ ALTER TABLE ELBELORAdressen ADD PostZusatz varchar(255) NULL
 GO
 ALTER TABLE ELBELORAdressen ADD PostLand varchar(255) NULL
 GO
+-- 097/077: the stock assistant (Lagerassistent) a screen saves under its Guid and loads again: article, places of origin
+-- and target, and per row a place (Art 0, 1 assigned for withdrawal), a batch (2 withdrawn, 3 added) or a serial number
+-- (4 withdrawn, 5 added)
+CREATE TABLE ELBELORLagerassistent (
+    Guid varchar(36) NOT NULL PRIMARY KEY,
+    Mandant smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Lagerplatzzuordnung smallint NULL,
+    LagerplatzHerkunft int NULL,
+    LagerplatzZiel int NULL,
+    MengeGesamtLME decimal(19,6) NULL
+)
+GO
+CREATE TABLE ELBELORLagerassistentDaten (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Guid varchar(36) NOT NULL,
+    Art smallint NOT NULL,
+    PlatzHandle int NULL,
+    Kurzbezeichnung varchar(255) NULL,
+    BestandsHandle int NULL,
+    Charge varchar(255) NULL,
+    Seriennummer varchar(255) NULL,
+    Menge decimal(19,6) NULL,
+    MengeBasis decimal(19,6) NULL,
+    Verfallsdatum datetime NULL,
+    Timestamp varchar(255) NULL
+)
+GO

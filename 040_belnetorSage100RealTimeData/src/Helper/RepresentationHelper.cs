@@ -15,7 +15,10 @@ namespace belnetor.Sage100.RealTimeData.Helper
             None = 0,
             Hidden = 1,
             ReadOnly = 2,
-            Disabled = 3
+            Disabled = 3,
+            // names of 097: read-only fields; a state that changes no field
+            READONLY = ReadOnly,
+            NotModified = 4
         }
 
         /// <summary>

@@ -16,6 +16,7 @@ using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Versand
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 
 using Renlarex.Shared.RealTimeData.Common.Utilities;
+using UserDefinedField = belnetor.Shared.Data.UserDefinedField;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
 {

@@ -18,7 +18,12 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using static belnetor.Sage100.Integration.Lager.MengenumrechnungHelper;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
+using ArtikelData = belnetor.Shared.Data.ArtikelData;
+using ChargeItem = belnetor.Shared.Data.ChargeItem;
+using belnetor.Sage100.Integration;
+using Tools = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.Tools;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 {

@@ -13,6 +13,7 @@ using belnetor.Sage100.Integration.Logging;
 using Renlarex.Shared.RealTimeData.Common.Exceptions;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 {

@@ -1,4 +1,3 @@
-using belnetor.Sage100.Integration.Diagnostics;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.RealTimeData.DataServices;
 using Renlarex.Core.Data;

@@ -29,13 +29,17 @@ using belnetor.Sage100.RealTimeData;
 using belnetor.Sage100.RealTimeData.DataServices;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Data.Abf;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Data;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 
 using HelperFunctions = belnetor.Sage100.RealTimeData.Helper.HelperFunctions;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
+using ArtikelData = belnetor.Shared.Data.ArtikelData;
+using Tools = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.Tools;
+using Renlarex.Shared.RealTimeData.Common;
+using Mengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 {
@@ -692,7 +696,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 
                 // Only active special releases are loaded; the query runs on the proxy's
                 // underlying connection and transaction.
-                var res = PaletteSonderFreigabeData.GetAktiv(belnetor.Sage100.Integration.Data.MandantExtensions.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.MandantExtensions.RealTransaction(Mandant.MainDevice), Mandant.Id, palette.Versandeinheit, palette.Belegjahr);
+                var res = PaletteSonderFreigabeData.GetAktiv(belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealTransaction(Mandant.MainDevice), Mandant.Id, palette.Versandeinheit, palette.Belegjahr);
                 if (res.Any())
                 {
                     res.ForEach(p =>
@@ -729,7 +733,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 
                 // Only active lock reasons are loaded, on the same connection and transaction as
                 // the release query.
-                var res = PaletteSperrgrundData.GetAktiv(belnetor.Sage100.Integration.Data.MandantExtensions.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.MandantExtensions.RealTransaction(Mandant.MainDevice), Mandant.Id, palette.Versandeinheit, palette.Belegjahr);
+                var res = PaletteSperrgrundData.GetAktiv(belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealTransaction(Mandant.MainDevice), Mandant.Id, palette.Versandeinheit, palette.Belegjahr);
                 if (res.Any())
                 {
                     res.ForEach(p =>
@@ -925,7 +929,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
             PalettePosItem palPos = new PalettePosItem();
 
             // The user field definitions are read once and then assigned to every new position.
-            var userDefinedFields = UserDefinedFieldsProvider.GetUserDefinedFields(belnetor.Sage100.Integration.Data.MandantExtensions.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.MandantExtensions.RealTransaction(Mandant.MainDevice), new PalettePosItem().UserDefinedFieldsClassName);
+            var userDefinedFields = UserDefinedFieldsProvider.GetUserDefinedFields(belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealTransaction(Mandant.MainDevice), new PalettePosItem().UserDefinedFieldsClassName);
             PropertyInfo[] propertysPalPos = HelperFunctions.GetProperties<PalettePosItem>(palPos);
             PropertyInfo[] propertysPalPosCharge = HelperFunctions.GetProperties<PalettePosChargeItem>(new PalettePosChargeItem());
             PropertyInfo[] propertysPalPosSerienNummer = HelperFunctions.GetProperties<PalettePosSerienNummerItem>(new PalettePosSerienNummerItem());
@@ -940,7 +944,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                 {
                     // The article lookup result is not used further in this loop; the cast
                     // requires PAL_POS_Artikelnummer to be a string or null.
-                    var objArtikel = ArtikelData.Get(belnetor.Sage100.Integration.Data.MandantExtensions.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.MandantExtensions.RealTransaction(Mandant.MainDevice), Mandant.Id, (string)d["PAL_POS_Artikelnummer"], true);
+                    var objArtikel = ArtikelData.Get(belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealConnection(Mandant.MainDevice), belnetor.Sage100.Integration.Data.GenericDeviceDapper.RealTransaction(Mandant.MainDevice), Mandant.Id, (string)d["PAL_POS_Artikelnummer"], true);
 
                     // - Key-Werte auslesen.
                     int auspraegungId = ConversionHelper.ToInt32(d["PAL_POS_AuspraegungId"]);

@@ -11,6 +11,7 @@ using Renlarex.Shared.RealTimeData.Common.Utilities;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 {

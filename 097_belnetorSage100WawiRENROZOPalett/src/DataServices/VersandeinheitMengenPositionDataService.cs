@@ -10,6 +10,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.MengenPosition;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices

@@ -10,10 +10,12 @@ using belnetor.OfficeLine.Integration;
 using belnetor.Sage100.Wawi.RENROZO.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Helpers;
 using BelnetorPaletten = belnetor.OfficeLine.Wawi.RENROZO.Paletten;
+using PalettePosReferenceCollection = belnetor.OfficeLine.Integration.Paletten.PalettePosReferenceCollection;
 using Renlarex.Core.Tools;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 using Conversion = Renlarex.Core.Tools.ConversionHelper;
 using RtdConversion = Renlarex.Shared.RealTimeData.Common.Utilities.Conversion;
+using PalettePosReference = belnetor.OfficeLine.Integration.Paletten.PalettePosReference;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 {
@@ -75,8 +77,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
                 if (pos.GARRITIXProperties.ExistParameter("BelnetorPositionPalettenMitFreigabe"))
                 	mitPalettenFreigabe = Conversion.ToBoolean(pos.GARRITIXProperties.ShortValues["BelnetorPositionPalettenMitFreigabe"]);
                 
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefs = GetPalettePosReferenceBelegposition(mandant, beleg, pos);
-                BelnetorPaletten.PalettePosReferenceCollection lagerPosRefs = GetPalettePosReferenceBestand(mandant, beleg, pos, mitPalettenFreigabe);
+				PalettePosReferenceCollection palPosRefs = GetPalettePosReferenceBelegposition(mandant, beleg, pos);
+                PalettePosReferenceCollection lagerPosRefs = GetPalettePosReferenceBestand(mandant, beleg, pos, mitPalettenFreigabe);
 
                 // Matching is by CollectionKey, so a stored reference wins over the stock entry
                 // with the same key and keeps its quantities.
@@ -113,8 +115,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 				// is applied.
 				if (pos.GARRITIXProperties.ExistParameter("Dirty"))
 					pos.GARRITIXProperties.ShortValues["Dirty"] = Conversion.ToInt16(palettenUI.Any(p => p.Dirty));
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefs = BelnetorPaletten.PalPosReferenceDataProvider.GetPalPosReferencen(mandant, pos);
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefsDeleted = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palPosRefs = BelnetorPaletten.PalPosReferenceDataProvider.GetPalPosReferencen(mandant, pos);
+				PalettePosReferenceCollection palPosRefsDeleted = new PalettePosReferenceCollection();
 				// Only loaded references are read before this check. Without a changed or manual
 				// entry, the line and its stored properties stay as they are, except for the Dirty
 				// flag set above.
@@ -127,7 +129,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 					// ignored.
 					foreach (PalettenUI ui in palettenUI.Where(p => p.PlatzID == lagerpos.PlatzHandle))
 					{
-						BelnetorPaletten.PalettePosReference palPosRef = new BelnetorPaletten.PalettePosReference(
+						PalettePosReference palPosRef = new PalettePosReference(
 							ui.Versandeinheit, ui.Belegjahr, 
 							ui.StID, ui.Artikelnummer, 
 							ui.AuspraegungId, ui.Charge);
@@ -238,7 +240,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 				foreach (BelegPosition pos in beleg.Positionen.Where(p => p.Positionstyp == Positionstyp.Artikel))
 				{
 					if (!Validate(mandant, beleg, pos)) continue;
-					BelnetorPaletten.PalettePosReferenceCollection palPosRefs = new BelnetorPaletten.PalettePosReferenceCollection();
+					PalettePosReferenceCollection palPosRefs = new PalettePosReferenceCollection();
 					if (beleg.DataServiceTransfer.SpeicherstatusOld == BelegSpeicherstatus.NeuOderUnveraendert)
 					{
 						palPosRefs.AddRange(BelnetorPaletten.PalPosReferenceDataProvider.GetPalPosReferencen(mandant, pos));
@@ -263,12 +265,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		/// mitPalettenFreigabe is set, only released pallets are included; otherwise the status
 		/// filter is UNBEKANNT. Pallets that leave stock unchanged yield an empty list.
 		/// </summary>
-		private static BelnetorPaletten.PalettePosReferenceCollection GetPalettePosReferenceBestand(Mandant mandant, Beleg beleg, BelegPosition pos, bool mitPalettenFreigabe)
+		private static PalettePosReferenceCollection GetPalettePosReferenceBestand(Mandant mandant, Beleg beleg, BelegPosition pos, bool mitPalettenFreigabe)
 		{
 			try
 			{
 				BelnetorPaletten.PalettenManager pManager = BelnetorPaletten.BasicFunctions.GetPalettenManager(mandant, beleg);
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefs = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palPosRefs = new PalettePosReferenceCollection();
                 if (pManager.BehaviorConfig.LagerWirkung != belnetor.OfficeLine.Integration.Paletten.PalettenEnum.PalLagerWirkung.Bestandsfortschreibungsfrei)
 				{
 					foreach (LagerPosition lagerpos in pos.Lagerplatz)
@@ -300,13 +302,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		/// Loads the stored references of the line and gives each one a quantity calculator built
 		/// from the line's units and precisions. The storage unit is left empty.
 		/// </summary>
-		private static BelnetorPaletten.PalettePosReferenceCollection GetPalettePosReferenceBelegposition(Mandant mandant, Beleg beleg, BelegPosition pos)
+		private static PalettePosReferenceCollection GetPalettePosReferenceBelegposition(Mandant mandant, Beleg beleg, BelegPosition pos)
 		{
 			try
 			{
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefsBP = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palPosRefsBP = new PalettePosReferenceCollection();
 				palPosRefsBP.AddRange(BelnetorPaletten.PalPosReferenceDataProvider.GetPalPosReferencen(mandant, pos));
-				foreach (BelnetorPaletten.PalettePosReference pr in palPosRefsBP)
+				foreach (PalettePosReference pr in palPosRefsBP)
 				{
 					pr.MengeCalculator = new belnetor.OfficeLine.Integration.MengeCalculator()
 					{
@@ -335,11 +337,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		/// Turns the pallets currently assigned to the line into references sorted by shipping
 		/// unit.
 		/// </summary>
-		private static BelnetorPaletten.PalettePosReferenceCollection GetPalettenBelegposition(Mandant mandant, Beleg beleg, BelegPosition pos)
+		private static PalettePosReferenceCollection GetPalettenBelegposition(Mandant mandant, Beleg beleg, BelegPosition pos)
 		{
 			try
 			{
-				BelnetorPaletten.PalettePosReferenceCollection palettenUpdated = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palettenUpdated = new PalettePosReferenceCollection();
 				BelnetorPaletten.PalettenCollection paletten = BelnetorPaletten.PalettenDataProvider.GetPaletten(mandant, pos);
 				palettenUpdated = paletten.ToPalPosReferenceCollection(BelnetorPaletten.abaEnumPal.PalettenPosRefSortEnum.Shippingunit);
 				return palettenUpdated;
@@ -355,7 +357,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		/// Walks backwards so that RemoveAt does not skip the element that moves into the freed
 		/// index. conditionEqual true removes the given location; false keeps only that location.
 		/// </summary>
-		private static void DeleteRefsByLagerPlatz(BelnetorPaletten.PalettePosReferenceCollection palPosRefs, Int32 platzId, Boolean conditionEqual)
+		private static void DeleteRefsByLagerPlatz(PalettePosReferenceCollection palPosRefs, Int32 platzId, Boolean conditionEqual)
 		{
 			for (Int32 i = palPosRefs.Count - 1; i >= 0; i--)
 			{
@@ -432,10 +434,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		/// Maps references to interface rows. Rows with a duplicate Key are dropped, so only the
 		/// first one is kept.
 		/// </summary>
-		public static List<PalettenUI> PalPosRefsToPalettenUI(Mandant mandant, BelegPosition pos, BelnetorPaletten.PalettePosReferenceCollection palPosRefs, Boolean deleted)
+		public static List<PalettenUI> PalPosRefsToPalettenUI(Mandant mandant, BelegPosition pos, PalettePosReferenceCollection palPosRefs, Boolean deleted)
 		{
 			List<PalettenUI> palettenUI = new List<PalettenUI>();
-			foreach (BelnetorPaletten.PalettePosReference palPosRef in palPosRefs)
+			foreach (PalettePosReference palPosRef in palPosRefs)
 			{
 				PalettenUI paletteUI = new PalettenUI()
 				{
@@ -528,13 +530,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 				// null.
 				if (palettenUI == null) palettenUI = new List<PalettenUI>();
 				pos.GARRITIXProperties.ObjectValues["BelnetorPositionPalettenUI"] = palettenUI;
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefs = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palPosRefs = new PalettePosReferenceCollection();
 				palPosRefs.IstManuell = Conversion.ToBoolean(pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenManuell"]);
 				foreach (LagerPosition lagerpos in pos.Lagerplatz)
 				{
 					foreach (PalettenUI ui in palettenUI.Where(p => p.PlatzID == lagerpos.PlatzHandle && !p.Deleted))
 					{
-						BelnetorPaletten.PalettePosReference palPosRef = new BelnetorPaletten.PalettePosReference(
+						PalettePosReference palPosRef = new PalettePosReference(
 							ui.Versandeinheit, ui.Belegjahr, 
 							ui.StID, ui.Artikelnummer, 
 							ui.AuspraegungId, ui.Charge);
@@ -566,7 +568,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 				// only the manual flag.
 				BelnetorPaletten.PalPosReferenceDataProvider.RenewPalPosReferencen(mandant, pos, palPosRefs.IstManuell);
 				pos.GARRITIXProperties.ObjectValues["belnetorPalettePositionReferencen"] = palPosRefs;
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefsDeleted = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palPosRefsDeleted = new PalettePosReferenceCollection();
 				palPosRefsDeleted.IstManuell = Conversion.ToBoolean(pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenManuell"]);
 				foreach (LagerPosition lagerpos in pos.Lagerplatz)
 				{
@@ -574,7 +576,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 					// storage location of the line.
 					foreach (PalettenUI ui in palettenUI.Where(p => p.Deleted || p.Bestand == 0.0M))
 					{
-						BelnetorPaletten.PalettePosReference palPosRef = new BelnetorPaletten.PalettePosReference(
+						PalettePosReference palPosRef = new PalettePosReference(
 							ui.Versandeinheit, ui.Belegjahr, 
 							ui.StID, ui.Artikelnummer, 
 							ui.AuspraegungId, ui.Charge);
@@ -650,12 +652,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		{
 			try
 			{
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefs = new BelnetorPaletten.PalettePosReferenceCollection();
+				PalettePosReferenceCollection palPosRefs = new PalettePosReferenceCollection();
 				// If the stored object is not a reference collection, the 'as' cast gives null.
-				if (pos.GARRITIXProperties.ExistParameter("belnetorPalettePositionReferencen")) palPosRefs = pos.GARRITIXProperties.ObjectValues["belnetorPalettePositionReferencen"] as BelnetorPaletten.PalettePosReferenceCollection;
+				if (pos.GARRITIXProperties.ExistParameter("belnetorPalettePositionReferencen")) palPosRefs = pos.GARRITIXProperties.ObjectValues["belnetorPalettePositionReferencen"] as PalettePosReferenceCollection;
 				List<PalettenUI> palettenUI = PalPosRefsToPalettenUI(mandant, pos, palPosRefs, false);
-				BelnetorPaletten.PalettePosReferenceCollection palPosRefsDeleted = new BelnetorPaletten.PalettePosReferenceCollection();
-				if (pos.GARRITIXProperties.ExistParameter("belnetorPalettePositionReferencenDeleted")) palPosRefsDeleted = pos.GARRITIXProperties.ObjectValues["belnetorPalettePositionReferencenDeleted"] as BelnetorPaletten.PalettePosReferenceCollection;
+				PalettePosReferenceCollection palPosRefsDeleted = new PalettePosReferenceCollection();
+				if (pos.GARRITIXProperties.ExistParameter("belnetorPalettePositionReferencenDeleted")) palPosRefsDeleted = pos.GARRITIXProperties.ObjectValues["belnetorPalettePositionReferencenDeleted"] as PalettePosReferenceCollection;
 				foreach(PalettenUI paletteUIDeleted in PalPosRefsToPalettenUI(mandant, pos, palPosRefsDeleted, true))
 				{
 					if (!palettenUI.Any(p => p.Key == paletteUIDeleted.Key)) palettenUI.Add(paletteUIDeleted);	

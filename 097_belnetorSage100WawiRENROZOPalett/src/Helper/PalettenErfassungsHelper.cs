@@ -20,6 +20,9 @@ using belnetor.Sage100.Wawi.RENROZO.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Belegerfassung;
 
 using LP = Renlarex.OfficeLine.Wawi.LagerEngine;
+using abaEnum = belnetor.OfficeLine.Integration.abaEnum;
+using BasicFunctions = belnetor.OfficeLine.Wawi.RENROZO.Paletten.BasicFunctions;
+using ArtikelItem = belnetor.Shared.Data.ArtikelItem;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 {
@@ -309,7 +312,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
         {
             try
             {
-                PalettenManager palMgr = BasicFunctions.GetPalettenManager(mandant, beleg);
+                belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenManager palMgr = BasicFunctions.GetPalettenManager(mandant, beleg);
 
                 PalettePosReferenceCollection palPosRefs = new PalettePosReferenceCollection();
 
@@ -470,7 +473,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 
                 // The pallet manager is looked up once per reference; pal is dereferenced without
                 // a null check, so the pallet must exist.
-                PalettenManager palMgr = BasicFunctions.GetPalettenManager(mandant, pos.Parent);
+                belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenManager palMgr = BasicFunctions.GetPalettenManager(mandant, pos.Parent);
 
                 Palette pal = palMgr.GetPalette(p.Versandeinheit, p.BelegJahr);
 

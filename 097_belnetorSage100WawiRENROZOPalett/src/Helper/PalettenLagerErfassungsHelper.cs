@@ -12,6 +12,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Helpers;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
+using DataServiceHelper = belnetor.Sage100.RealTimeData.DataServices.DataServiceHelper;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 {

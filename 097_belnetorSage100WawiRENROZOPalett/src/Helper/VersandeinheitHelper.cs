@@ -8,6 +8,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Data.Devices.Main;
 using Renlarex.OfficeLine.Data.Entities.Main;
+using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;

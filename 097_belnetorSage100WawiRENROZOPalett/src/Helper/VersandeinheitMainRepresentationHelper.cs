@@ -7,7 +7,7 @@ using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper;
 using belnetor.Shared.Data;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
-using TraceLog = Renlarex.OfficeLine.Engine.TraceLog;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Versandeinheiten;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers;
@@ -40,7 +40,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
     /// <param name="bool? clearOldMessages">Alte Fehlermeldungen löschen</param>
     /// <param name="bool? setDirtyTag">IsDirty</param>
     /// <param name="bool? resetDirtyTag">IsNotDirty</param>
-    public static void SetRepresentationInformation(VersandeinheitMainContainer versandeinheitMainItem, VersandeinheitMainDataContainer dataContainer, bool? clearOldMessages, bool? setDirtyTag = null, bool? resetDirtyTag = null)
+    public static void SetRepresentationInformation(VersandeinheitMainContainer versandeinheitMainItem, VersandeinheitMainDataContainer dataContainer, bool? clearOldMessages = null, bool? setDirtyTag = null, bool? resetDirtyTag = null)
     {
       // Addiditonal tags
       IList<string> additionalTags = new List<string>();

@@ -1,6 +1,5 @@
 using belnetor.RENROZO.Paletten;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Common;
 using belnetor.Shared.FromSage;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
@@ -14,7 +13,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
     /// <summary>
     /// Synonym für ein Stammdaten-RTD-Macro-Event 
     /// </summary>
-    public class ArtikelstammVeMengenCalculateMacroProcess
+    public partial class ArtikelstammVeMengenCalculateMacroProcess
         : MacroProcessBase
     {
         private decimal _mengeBasisJeHandel = decimal.Zero;
@@ -301,8 +300,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
                     lagermengeneinheit, umrFaktorLME, dezimalstellenLager,
                     mengeneinheitVK, umrFaktorVK, dezVK,
                     mengeneinheitVP, umrFaktorVPVK, dezimalstellenVK,
-                    mengenartHandel: _inputMengenartHandel, mengeneinheit: _inputMengeneinheitVerbr, mengenartVerbrauch: ((short)_inputMengenartVerbr),
-                    mengeVerbrUmrechnung: ELBELORArtikel_USER_UmrechnungVerbrauchereinheit, mengeVerbrNks: (short)4);
+                    mengeartHandelseinheit: _inputMengenartHandel, verbraucherMe: _inputMengeneinheitVerbr, mengeartVerbrauchereinheit: ((short)_inputMengenartVerbr),
+                    mengeUmrechnungVerbraucher2Handel: ELBELORArtikel_USER_UmrechnungVerbrauchereinheit, mengeVerbraucherNks: (short)4);
             }
             catch (Exception ex)
             {

@@ -62,7 +62,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
                         var container = new LadungstraegerContainer();
                         var ltTemp = LadungstraegerData.Get(Mandant.MainDevice.RealConnection(),
                                                             Mandant.MainDevice.RealTransaction(), Mandant.Id,
-                                                            ladungstraegerName, ladungstraegerTyp, null, 0, null);
+                                                            ladungstraegerName, ladungstraegerTyp);
                         ltTemp.Anzahl = anzahl;
                         ltTemp.Verursacher = verursacher;
                         ltTemp.Typ = ladungstraegerTyp;

@@ -1,5 +1,3 @@
-using belnetor.Renrozo.Paletten;
-using belnetor.Sage100.Integration.Common;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Data;

@@ -1,10 +1,7 @@
-using belnetor.Renrozo.Paletten;
 using belnetor.RENROZO.Paletten;
 using belnetor.Sage100.Integration;
-using belnetor.Sage100.Integration.Common;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Integration.Wawi.RENROZO;
 using belnetor.Shared.Data;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;

@@ -1,4 +1,3 @@
-using belnetor.Renrozo.Paletten;
 using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.RENROZO.Paletten;

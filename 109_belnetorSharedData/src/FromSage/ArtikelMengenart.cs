@@ -12,6 +12,8 @@ namespace belnetor.Shared.FromSage
         Basismengeneinheit = Basismenge,
         Basismaßeinheit = Basismenge,
         Basiseinheit = Basismenge,
+        // the unit the stock is kept in (032 counts inventory in it; 097 lists it beside Lagereinheit)
+        Bestandseinheit = Basismenge,
         Verkaufsmenge = 1,
         Verkauf = Verkaufsmenge,
         VkMenge = Verkaufsmenge,
@@ -30,7 +32,6 @@ namespace belnetor.Shared.FromSage
         Lager = Lagermenge,
         Lagereinheit = Lagermenge,
         Lagermengeneinheit = Lagermenge,
-        Bestandseinheit = Lagermenge,
         Einkaufsmenge = 4,
         AK_mengeneinheit = Einkaufsmenge,
         // names of the pallet code (026)
@@ -71,6 +72,18 @@ namespace belnetor.Shared.FromSage
         Bedarfsmenge = Lagermenge,
         // names of the MDE pallets (078): production orders and reservations count in the stock unit
         EINHEIT = Lagermenge,
-        OE = Lagermenge
+        OE = Lagermenge,
+        // names of the pallet screens (097): the trade quantity of a shipping-unit position in the base, sales,
+        // packaging unit; a quantity in sales units converted with the sales factor; an individual trade unit; the
+        // pallet master screen's names (Undefiniert, Packstueck: the trade unit, Verbrauchereinheit: the consumer unit)
+        Eher_Basismenge_kleiner_3 = Basismenge,
+        EVK = Verkaufsmenge,
+        EVP = Verpackungsmenge,
+        VK_Verpackungseinheit_Menge = Verpackungsmenge,
+        Individuell = 5,
+        Verkaufsmenge_Umgerechnet_BME = 6,
+        Undefiniert = Undefined,
+        Packstueck = Verkaufsmenge,
+        Verbrauchereinheit = 7
     }
 }

@@ -210,6 +210,13 @@ namespace belnetor.Shared
             else existing.Menge += charge.Menge;
             return this;
         }
+
+        // the form of 097: all batches of another collection
+        public ChargePositionItemCollection Merge(IEnumerable<ChargePositionItem> chargen)
+        {
+            foreach (var c in chargen.ToList()) Merge(c);
+            return this;
+        }
     }
 
     public class SeriennummerPositionItemCollection : List<SeriennummerPositionItem>
@@ -218,6 +225,13 @@ namespace belnetor.Shared
         public SeriennummerPositionItemCollection Merge(SeriennummerPositionItem seriennummer)
         {
             if (!Contains(seriennummer)) Add(seriennummer);
+            return this;
+        }
+
+        // the form of 097: all serial numbers of another collection
+        public SeriennummerPositionItemCollection Merge(IEnumerable<SeriennummerPositionItem> seriennummern)
+        {
+            foreach (var s in seriennummern.ToList()) Merge(s);
             return this;
         }
     }

@@ -7,6 +7,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.Shared.RealTimeData.Common.Utilities;
 using System;
 using System.Linq;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.MengenPosition
 {

@@ -4,7 +4,6 @@ using belnetor.Sage100.RealTimeData.Helper;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.MengenPosition;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper;
-using belnetor.OfficeLine.Integration.Paletten.Versandeinheiten;
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Helper;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;
@@ -15,6 +14,8 @@ using System.Linq;
 using Renlarex.OfficeLine.Shared;
 using belnetor.Shared.Data;
 using System.Collections.Generic;
+using TraceLog = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper.TraceLog;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Versandeinheiten
 {

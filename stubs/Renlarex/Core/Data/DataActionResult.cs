@@ -28,6 +28,14 @@ namespace Renlarex.Core.Data
             r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = ex.Message, StackTrace = ex.StackTrace });
             return r;
         }
+
+        /// <summary>The data were refused by a validation (097): the message, the field it names and its code.</summary>
+        public static DataActionResult<T> ValidationFailed<T>(string message, string detail, string messageCode)
+        {
+            var r = new DataActionResult<T> { Status = DataActionResultStatus.UnprocessableEntity };
+            r.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = message, Detail = detail, MessageCode = messageCode });
+            return r;
+        }
     }
 
     public class DataActionResult<T> : DataActionResult

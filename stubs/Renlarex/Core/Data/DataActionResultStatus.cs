@@ -12,6 +12,8 @@ namespace Renlarex.Core.Data
         Success = Ok,
         Failure = Error,
         // name of the batch analyses (089)
-        OK = Ok
+        OK = Ok,
+        // the data were refused by a validation (097)
+        UnprocessableEntity = 4
     }
 }

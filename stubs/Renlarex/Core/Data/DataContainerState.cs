@@ -13,6 +13,8 @@ namespace Renlarex.Core.Data
         // name of the labels' RealTimeData (063): a container to be added
         Added = New,
         // name of the quick-entry history (047): a container sent as read
-        Unchanged = Existing
+        Unchanged = Existing,
+        // the spelling of 097
+        unchanged = Existing
     }
 }

@@ -48,6 +48,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool IstPelriroLoeschbar { get; set; }
         public short EmpfaengerTyp { get; set; }
         public short BelegartwechselMode { get; set; }
+        /// <summary>The save state the document had when the entry opened it: new, or saved before (set by Load).</summary>
+        public BelegSpeicherstatus SpeicherstatusOld { get; set; }
     }
 
     /// <summary>A process (Vorgang) the document belongs to.</summary>
@@ -283,6 +285,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 }
                 Handle = handle;
                 Speichermode = BelegSpeicherstatus.Gespeichert;
+                DataServiceTransfer.SpeicherstatusOld = BelegSpeicherstatus.Gespeichert;
                 Belegnummer = Get<int>(r, "Belegnummer");
                 Belegdatum = Get(r, "Belegdatum", DateTime.Today);
                 Belegjahr = Get<short>(r, "Belegjahr");

@@ -9,6 +9,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public int BestandsHandle { get; set; }
         public System.DateTime? Verfallsdatum { get; set; }
         public string Langtext { get; set; }
+        /// <summary>The storage place of the batch and its further values (USER_… fields, timestamp) (097).</summary>
+        public int PlatzId { get; set; }
+        public Renlarex.OfficeLine.Shared.ParameterBag Bag { get; } = new Renlarex.OfficeLine.Shared.ParameterBag();
 
         public ChargenEintrag Clone() => (ChargenEintrag)MemberwiseClone();
     }

@@ -10,6 +10,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         /// <summary>The bin handle the position had before (015 resets it to 0 for a new document).</summary>
         public int LagerHandleOld { get; set; }
         public string Kurzbezeichnung { get; set; } = string.Empty;
+        /// <summary>The long name of the place (097).</summary>
+        public string Platzbezeichnung { get; set; } = string.Empty;
         public string Mengeneinheit { get; set; }
         public int PicklistenPositionsHandle { get; set; }
         public int LaufendeNummer { get; set; }

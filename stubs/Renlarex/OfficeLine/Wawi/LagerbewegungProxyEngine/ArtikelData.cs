@@ -5,5 +5,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine
     {
         public string Artikelnummer { get; set; }
         public int AuspraegungId { get; set; }
+        /// <summary>The article is booked on assigned storage places (ELBELORArtikel.Lagerplatzzuordnung).</summary>
+        public bool Lagerplatzzuordnung { get; set; }
     }
 }

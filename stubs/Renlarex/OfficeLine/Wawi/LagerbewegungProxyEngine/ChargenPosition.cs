@@ -8,5 +8,9 @@ namespace Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine
         public string Charge { get; set; }
         public DateTime Verfallsdatum { get; set; }
         public string Langtext { get; set; }
+        // quantity and place of a batch the assistant books (097)
+        public decimal Menge { get; set; }
+        public int PlatzHandle { get; set; }
+        public string Kurzbezeichnung { get; set; }
     }
 }

@@ -13,6 +13,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Loading = 3,
         // names of the availability (101): not saved yet; the print-posting mode (never checked)
         None = Neu,
-        Buchdruck = 4
+        Buchdruck = 4,
+        // names of 097: a new (not yet saved) document / one saved before and now edited
+        NeuOderUnveraendert = Neu,
+        Geaendert = Gespeichert
     }
 }

@@ -116,6 +116,9 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         // old interop name of the MDE release (015): a sales delivery note (abfAuftrag is AbfAuftrag)
         abfLieferschein = Verkauf,
         // name of the pallet containers (019): a document just being created has no capture kind yet
-        Any = Keine
+        Any = Keine,
+        // the entry of a sales credit note and of a purchase invoice correction (097)
+        GutschriftErfassen = 4900,
+        RechnungskorrekturEK = 4910
     }
 }

@@ -8,6 +8,8 @@ namespace Renlarex.Shared.RealTimeData.Common
         public NamedParameters NamedParameters { get; set; } = new NamedParameters();
         /// <summary>The version stamp of the record as the client read it.</summary>
         public string VersionStamp { get; set; }
+        /// <summary>The client confirmed the warnings: they no longer stop the action (097).</summary>
+        public bool IgnoreWarnings { get; set; }
     }
 
     public class DataActionRequest<T> : DataActionRequest

@@ -34,5 +34,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public string PostStrasse { get; set; }
         public string PostZusatz { get; set; }
         public string PostLand { get; set; }
+        // the form of 097
+        public string AnredeValue => Anrede ?? string.Empty;
+        public string Name2Value => Name2 ?? string.Empty;
+        public string LieferZusatzValue => LieferZusatz ?? string.Empty;
     }
 }

@@ -49,5 +49,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? PlatzID { get; set; }
         public bool IstRabattfaehig { get; set; }
         public bool IstVerkaufsartikel { get; set; }
+        public short DezimalstellenLagerValue => DezimalstellenLager.GetValueOrDefault();
     }
 }

@@ -14,5 +14,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public int? Dimension3 { get; set; }
         public short? Dimensionsebene { get; set; }
         public string LagerkennungValue => Lagerkennung ?? string.Empty;
+        public string PlatzbezeichnungValue => Platzbezeichnung ?? string.Empty;
     }
 }

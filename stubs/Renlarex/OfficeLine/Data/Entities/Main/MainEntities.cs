@@ -43,6 +43,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             Adressenverweise = new EntityTable<AdressenverweiseItem>(device, "ELBELORAdressenVerweise", "Mandant", "Adresse", "Kategorie");
             Lagerplatzbuchungen = new EntityTable<LagerplatzbuchungenItem>(device, "ELBELORLagerplatzbuchungen", "BuchungsID", "Mandant");
             MandantenPerioden = new EntityTable<MandantenPeriodenItem>(device, "ELBELORMandantenPerioden", "Mandant", "PeriodeGesamt");
+            // the key order of 097's GetItem: feedback, batch, company
+            PpsRueckmeldungen = new EntityTable<PpsRueckmeldungenItem>(device, "ELBELORPpsRueckmeldungen", "RueckmeldungID", "BatchID", "Mandant");
             PpsFaBelege = new EntityTable<PpsFaBelegeItem>(device, "ELBELORPpsFaBelege", "BelID", "Mandant");
             PpsFaBelegePositionen = new EntityTable<PpsFaBelegePositionenItem>(device, "ELBELORPpsFaBelegePositionen", "BelPosID", "BelID", "Mandant");
             PpsFaBelegeAGPositionen = new EntityTable<PpsFaBelegeAGPositionenItem>(device, "ELBELORPpsFaBelegeAGPositionen", "BelAGPosID", "Mandant");
@@ -138,5 +140,6 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public EntityTable<VKVorgaengePositionenItem> VKVorgaengePositionen { get; }
         public PpsRessourcenTable<ChargenItem, ChargenSet> Chargen { get; }
         public EntityTable<ArtikelBezeichnungItem> ArtikelBezeichnung { get; }
+        public EntityTable<PpsRueckmeldungenItem> PpsRueckmeldungen { get; }
     }
 }

@@ -9,5 +9,9 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short GleichgewichtsstatistikValue { get; set; }
         public bool Lagerbuchung { get; set; }
         public bool MitFibuUebergabe { get; set; }
+        /// <summary>Balance-statistics effect on the delivered quantity; whether the type books returns, and their effect (097).</summary>
+        public short GGGeliefertWirkung { get; set; }
+        public bool GGRetour { get; set; }
+        public short GGRetourWirkung { get; set; }
     }
 }

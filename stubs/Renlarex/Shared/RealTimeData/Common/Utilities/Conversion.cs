@@ -40,5 +40,7 @@ namespace Renlarex.Shared.RealTimeData.Common.Utilities
             var s = value as string;
             return s != null && (DateTime.TryParse(s, CultureInfo.CurrentCulture, DateTimeStyles.None, out _) || DateTime.TryParse(s, CultureInfo.InvariantCulture, DateTimeStyles.None, out _));
         }
+        // the form of 097: whether a value is null or DBNull
+        public static bool IsNullValue<T>(this T value) => ConversionHelper.IsNullValue(value);
     }
 }
