@@ -15,5 +15,8 @@ namespace belnetor.Sage100.Wawi.KonsiLager.RENROZO.GarritixHandler
         bool MitPaletten { get; set; }
 
         PalettenManager PalettenManager { get; set; }
+
+        /// <summary>The company the handler works in (set by Initialize).</summary>
+        Mandant Mandant { get; }
     }
 }

@@ -12,6 +12,7 @@ using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System;
 using System.Collections.Generic;
+using ChargeItem = belnetor.Shared.Data.ChargeItem;
 
 namespace belnetor.Sage100.Wawi.KonsiLager.RENROZO.GarritixHandler
 {

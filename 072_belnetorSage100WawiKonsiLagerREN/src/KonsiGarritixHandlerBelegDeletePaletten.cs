@@ -1,5 +1,5 @@
 using belnetor.OfficeLine.Wawi.RENROZO.Paletten;
-using belnetor.OfficeLine.Wawi.RENROZO.Paletten.abaEnumPal;
+using static belnetor.OfficeLine.Wawi.RENROZO.Paletten.abaEnumPal;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Integration.Logging;
@@ -13,6 +13,8 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using System;
 using System.Collections.Generic;
+using PalettenManager = belnetor.Sage100.Wawi.RENROZO.Paletten.PalettenManager;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 
 namespace belnetor.Sage100.Wawi.KonsiLager.RENROZO.GarritixHandler
 {

@@ -16,6 +16,9 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using PalettenManager = belnetor.Sage100.Wawi.RENROZO.Paletten.PalettenManager;
+using ChargeItem = belnetor.Shared.Data.ChargeItem;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 
 namespace belnetor.Sage100.Wawi.KonsiLager.RENROZO.GarritixHandler
 {

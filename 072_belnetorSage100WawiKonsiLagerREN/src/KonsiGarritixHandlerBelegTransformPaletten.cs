@@ -1,5 +1,5 @@
 using belnetor.OfficeLine.Wawi.RENROZO.Paletten;
-using belnetor.OfficeLine.Wawi.RENROZO.Paletten.abaEnumPal;
+using static belnetor.OfficeLine.Wawi.RENROZO.Paletten.abaEnumPal;
 using belnetor.Sage100.Integration.Logging;
 using belnetor.Sage100.Wawi.KonsiLager.GarritixHandler;
 using belnetor.Sage100.Wawi.KonsiLager.Data;
@@ -8,6 +8,8 @@ using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using System;
+using PalettenManager = belnetor.Sage100.Wawi.RENROZO.Paletten.PalettenManager;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 
 namespace belnetor.Sage100.Wawi.KonsiLager.RENROZO.GarritixHandler
 {

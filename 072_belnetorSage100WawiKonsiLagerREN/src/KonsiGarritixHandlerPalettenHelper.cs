@@ -1,4 +1,4 @@
-using belnetor.OfficeLine.Wawi.RENROZO.Paletten.abaEnumPal;
+using static belnetor.OfficeLine.Wawi.RENROZO.Paletten.abaEnumPal;
 using belnetor.OfficeLine.Wawi.RENROZO.Paletten;
 using belnetor.RENROZO.Paletten;
 using belnetor.Sage100.Integration.Data;
@@ -14,6 +14,8 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using System.Linq;
+using PalettenManager = belnetor.Sage100.Wawi.RENROZO.Paletten.PalettenManager;
+using TraceLog = belnetor.Sage100.Integration.Logging.TraceLog;
 
 namespace belnetor.Sage100.Wawi.KonsiLager.RENROZO.GarritixHandler
 {

@@ -1,13 +1,13 @@
 using belnetor.RENROZO.Paletten;
 using belnetor.Sage100.Integration.Extensions;
 using belnetor.Sage100.Integration.Logging;
-using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DAL;
 using Newtonsoft.Json;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.Customizing;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.BelegProxyEngine;
+using Renlarex.OfficeLine.Wawi.Inventur;
 using Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine;
 using Renlarex.OfficeLine.Wawi.LagerEngine;
 using Renlarex.OfficeLine.Wawi.ValidationEngine;

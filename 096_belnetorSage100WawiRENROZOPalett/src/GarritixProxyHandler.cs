@@ -54,7 +54,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.GARRITIX
             }
         }
 
-        public static void HandleBelegProxyAfterLoad(Renlarex.OfficeLine.Wawi.ValidationEngine.GarritixContextBelegProxyAfterLoad context)
+        public static void HandleBelegProxyAfterLoad(Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyAfterLoad context)
         {
             try
             {
@@ -68,7 +68,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.GARRITIX
             }
         }
 
-        public static void HandleBelegProxyAfterSave(Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyAfterSave context)
+        public static void HandleBelegProxyAfterSave(Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegProxyAfterSave context)
         {
             try
             {

@@ -18,5 +18,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
         /// <summary>The document of the position.</summary>
         public Beleg Beleg => Position?.Parent;
         public DataContainer DataContainerPosition { get; }
+        // the name 096 reads
+        public DataContainer DataContainer => DataContainerPosition;
     }
 }
