@@ -83,6 +83,12 @@ Public Class abaEnum
         FREIGABE_GESPERRT_MANUELL = GESPERRT
         NachgefordertAngefordert = 6
         NachgefordertFreigegeben = 7
+        ''' <summary>Names of 097 (pallet capture screens).</summary>
+        abaFREIGABE_STATUS_UNBEKANNT = UNBEKANNT
+        abaFREIGABE_STATUS_GESPERRT = GESPERRT
+        abaFREIGABE_STATUS_UNBEPROBT = UNBEPROBT
+        abaFREIGABE_STATUS_FREIGEGEBEN = FREIGEGEBEN
+        abaFREIGABE_STATUS_SONDERFREIGABE = SONDERFREIGABE
     End Enum
 
     ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name,

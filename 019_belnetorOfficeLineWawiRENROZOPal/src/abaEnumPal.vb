@@ -48,6 +48,9 @@ Public Class abaEnumPal
     Public Enum PalettenLagerplatzHandlingEnum
         None = 0
         VorkommisionierungVorhanden = 1
+        ' names of 072: not set yet (as None), the standard handling of a consignment document
+        Undefiniert = None
+        Standard = 2
     End Enum
 
     ''' <summary>Weight calculation of a document type (user field USER_MitKalkulationGewichte).</summary>

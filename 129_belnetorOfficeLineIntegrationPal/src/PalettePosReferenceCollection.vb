@@ -3,6 +3,11 @@
 Public Class PalettePosReferenceCollection
     Inherits PalettePosReferenceCollectionBase
 
+    ''' <summary>Removes the references that match (097 calls it with a predicate).</summary>
+    Public Overloads Function Remove(match As Predicate(Of IPalettePosReference)) As Integer
+        Return RemoveAll(match)
+    End Function
+
     Public Overloads Function Contains(key As String) As Boolean
         Return FindIndex(Function(r) r.CollectionKey = key) >= 0
     End Function

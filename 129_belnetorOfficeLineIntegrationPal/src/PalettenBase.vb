@@ -177,6 +177,9 @@ Public Class PalettenEnum
         palInAndereMenge = 9
         Konsistent = 10
         Unkonsistent = 11
+        ' names of 097: the pallets have no stock effect
+        IgnorePalletten = Keine
+        Bestandsfortschreibungsfrei = Keine
     End Enum
 
     ''' <summary>Whether a booking checks that the pallet is in stock (abaPalBehaviour.PruefPalInBest; values as 026's PalettenBestandCheck).</summary>
