@@ -194,4 +194,15 @@ Public Class ChargenCollection
         Return ceCollection
     End Function
 
+    ''' <summary>True when both hold the same batches (name, case ignored as in getCharge) with the same quantities;
+    ''' 019's PalettePosition.Equals compares a position with its copy by this.</summary>
+    Public Overloads Function Equals(chargen As ChargenCollection) As Boolean
+        If chargen Is Nothing OrElse chargen.Count <> Count Then Return False
+        For Each aCharge As Charge In Me
+            Dim other As Charge = chargen.getCharge(aCharge.Charge, False)
+            If other Is Nothing OrElse other.Menge <> aCharge.Menge Then Return False
+        Next
+        Return True
+    End Function
+
 End Class

@@ -18,4 +18,14 @@ Public Class LadungstraegerCollection
         Return DirectCast(MyBase.Clone(parentPalette), LadungstraegerCollection)
     End Function
 
+    ''' <summary>True when both hold equal carriers (Ladungstraeger.Equals) in the same order; Palette.Equals compares
+    ''' the layer separators of a pallet and its copy by this.</summary>
+    Public Overloads Function Equals(ByVal other As LadungstraegerCollection) As Boolean
+        If other Is Nothing OrElse other.Count <> Count Then Return False
+        For i As Integer = 0 To Count - 1
+            If Not Me(i).Equals(other(i)) Then Return False
+        Next
+        Return True
+    End Function
+
 End Class

@@ -44,4 +44,14 @@ Public Class PalettePositionenCollection
         Return Item(key) IsNot Nothing
     End Function
 
+    ''' <summary>True when both hold equal positions (PalettePosition.Equals) in the same order; Palette.Equals compares
+    ''' a pallet with its copy by this.</summary>
+    Public Overloads Function Equals(ByVal other As PalettePositionenCollection) As Boolean
+        If other Is Nothing OrElse other.Count <> Count Then Return False
+        For i As Integer = 0 To Count - 1
+            If Not CType(Me(i), PalettePosition).Equals(CType(other(i), PalettePosition)) Then Return False
+        Next
+        Return True
+    End Function
+
 End Class

@@ -21,12 +21,12 @@ Partial Public Class SqlPaletten
 
 #Region "Basics"
         command.AppendInParameter("PalID", GetType(Integer), palette.PalId)
-        ' Released maps to 0. Blocked, whether by reason or manually, maps to -1. Any other status
+        ' Released maps to -1 (true). Blocked, whether by reason or manually, maps to 0. Any other status
         ' is stored as NULL.
         If palette.FreigabeStatus = Integration.abaEnum.abaFREIGABE_STATUS.FREIGABE_FREIGEGEBEN Then
-            command.AppendInParameter("IstFreigegeben", GetType(Int16), CShort(0))
-        ElseIf palette.FreigabeStatus = Integration.abaEnum.abaFREIGABE_STATUS.FREIGABE_GESPERRT_GRUND Or palette.FreigabeStatus = Integration.abaEnum.abaFREIGABE_STATUS.FREIGABE_GESPERRT_MANUELL Then
             command.AppendInParameter("IstFreigegeben", GetType(Int16), CShort(-1))
+        ElseIf palette.FreigabeStatus = Integration.abaEnum.abaFREIGABE_STATUS.FREIGABE_GESPERRT_GRUND Or palette.FreigabeStatus = Integration.abaEnum.abaFREIGABE_STATUS.FREIGABE_GESPERRT_MANUELL Then
+            command.AppendInParameter("IstFreigegeben", GetType(Int16), CShort(0))
         Else
             command.AppendInParameter("IstFreigegeben", GetType(Int16), DBNull.Value)
         End If

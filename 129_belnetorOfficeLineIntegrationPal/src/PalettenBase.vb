@@ -151,11 +151,11 @@ Public Class PalettenEnum
         Zugang = 1
         Abgang = 2
         Umbuchung = 3
-        ' names and kinds of 019: stock kept on the pallet, first entry of the year, first entry with stock (distinct: 019
-        ' switches on all four); the rest further names of Keine
-        Bestand = 4
-        Jahreszugang = 5
-        jahresZugangMitBestand = 6
+        ' names of 019's PalettenManager for the kinds its BehaviourConfigurationDataProvider sets: Bestand books in (target
+        ' place), Jahreszugang takes out (source place), jahresZugangMitBestand moves (LgrGo); the rest further names of Keine
+        Bestand = Zugang
+        Jahreszugang = Abgang
+        jahresZugangMitBestand = Umbuchung
         palInEigeneMenge = 7
         ausTerminal = 8
         KeineBuchung = Keine

@@ -36,6 +36,8 @@ namespace SqlServerStandIn
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
         private static readonly Regex SysObjects = new Regex(@"\bsys\.objects\b", Opt);
+        // the older name of the same catalog (FROM sysobjects WHERE sysobjects.name = …): a table reference, not a column qualifier
+        private static readonly Regex SysObjectsOld = new Regex(@"\bsysobjects\b(?!\s*\.)", Opt);
         private static readonly Regex InfoSchemaColumns = new Regex(@"\bINFORMATION_SCHEMA\.COLUMNS\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         // a parameter plus/minus a whole number (@liefertermin - 1): days when the parameter is a date (SQLite would subtract from the text)
@@ -94,6 +96,7 @@ namespace SqlServerStandIn
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = SysObjects.Replace(code, "(SELECT name, type FROM sqlite_master)");
+            code = SysObjectsOld.Replace(code, "(SELECT name, type FROM sqlite_master) AS sysobjects");
             code = InfoSchemaColumns.Replace(code, "(SELECT 'main' AS TABLE_CATALOG, m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
             code = LeftRightCall.Replace(code, m => "TSQL_" + m.Groups[1].Value.ToUpperInvariant() + "(");
             code = FormatCall.Replace(code, "TSQL_FORMAT(");

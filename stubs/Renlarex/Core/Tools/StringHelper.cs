@@ -9,7 +9,7 @@ namespace Renlarex.Core.Tools
         public static string Format(string format, params object[] args) => string.Format(format, args);
         public static bool EqualsIgnCase(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 
-        /// <summary>Puts the arguments in for the placeholders {0}, {1}, … and %1, %2, … of the text.</summary>
+        /// <summary>Puts the arguments in for the placeholders {0}, {1}, … and %1, %2, … ($&$ = the first) of the text.</summary>
         public static string ReplaceString(this string text, params object[] args)
         {
             if (text == null) return string.Empty;
@@ -19,6 +19,7 @@ namespace Renlarex.Core.Tools
             {
                 var a = Convert.ToString(args[i]);
                 text = text.Replace("{" + i + "}", a).Replace("%" + (i + 1), a);
+                if (i == 0) text = text.Replace("$&$", a); // the host's placeholder of the first argument (019: "… '$&$'")
             }
             return text;
         }
