@@ -74,7 +74,7 @@ Public Class GARRITIXHandler
             Case GarritixDefinitionManager.GarritixListId.LieferavisPositionCopyValuesAfter
 
             Case GarritixDefinitionManager.GarritixListId.RueckmeldungSaveBefore
-            Dim garritixContext As GarritixContextParameterBag = CType(context, GarritixContextParameterBag)
+            Dim garritixContext As Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag = CType(context, Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag)
             Dim rmObject As Rueckmeldung = garritixContext.Bag.ObjectValues.Item("Rueckmeldung")
 
             ' Type 2 derives expiry dates through the Materialentnahme logic and type 6

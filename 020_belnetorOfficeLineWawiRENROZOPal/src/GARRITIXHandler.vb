@@ -28,7 +28,7 @@ Public Class GARRITIXHandler
                         ' Pallets are created from the count list before the inventory
                         ' takeover. A failed Execute throws, so the error goes through the
                         ' catch block below.
-                        Dim createPaletten As PalettenManagerInventur = New PalettenManagerInventur(.Mandant, .ZaehlisteId, TrackingEventType.Inventur, "", 0, "", False)
+                        Dim createPaletten As PalettenManagerInventur = New PalettenManagerInventur(.Mandant, .ZaehlisteId, belnetor.OfficeLine.Integration.TrackingEventType.Inventur, "", 0, "", False)
                         If createPaletten IsNot Nothing Then
                             If Not createPaletten.Execute() Then
                                 Throw New OfficeLineException($"'{createPaletten.GetType().Name}.{NameOf(createPaletten.Execute)}' fehlgeschlagen. {createPaletten.Errors.GetDescriptionSummary()}")

@@ -446,7 +446,7 @@ Implements IDisposable
         Catch ex As System.Exception
             ' Exceptions are not rethrown, so callers learn of a failed merge only through
             ' Errors.
-            Tools.LogError(ex, Me.Errors)
+            belnetor.OfficeLine.Integration.Tools.LogError(ex, Me.Errors)
         Finally
             ' A rollback happens only when the commit was not reached.
             If inTransaction Then
@@ -593,6 +593,11 @@ Public Class ArtikelRM
     Public FaBelId As Integer
     Public RueckmeldungId As Integer
     Public RueckmeldungTyp As Integer
+
+    ' the feedback types (ELBELORPpsRueckmeldungen.Typ) ArtikelRMList asks for: scrap is 7
+    Public Enum RueckmeldungTypEnum
+        Verschrottung = 7
+    End Enum
     Public DatumZeitStart As Date
     Private _umrechnungsFaktorZielME As Decimal
     Private _nksBasis As Short
@@ -634,7 +639,7 @@ Public Class ArtikelRM
         .RueckmeldungId = Me.RueckmeldungId,
         .RueckmeldungTyp = Me.RueckmeldungTyp,
         .DatumZeitStart = Me.DatumZeitStart,
-        ._lagerPos = Extensions.LagerPosition.Clone(Me.LagerPosition)
+        ._lagerPos = belnetor.OfficeLine.Integration.Extensions.LagerPosition.Clone(Me.LagerPosition)
         }
         Return result
     End Function
@@ -670,7 +675,7 @@ Public Class ArtikelRM
             }
         Me.LagerPosition.MengeBasis += charge.Menge
         recalcMenge()
-        Me.LagerPosition.ChargenCollection.Add(Extensions.ChargenEintrag.Clone(charge))
+        Me.LagerPosition.ChargenCollection.Add(belnetor.OfficeLine.Integration.Extensions.ChargenEintrag.Clone(charge))
     End Sub
 
     Friend Sub AddMenge(ByVal mengeBasis As Decimal)
@@ -691,7 +696,7 @@ Public Class ArtikelRM
         Me.LagerPosition.MengeBasis += charge.Menge
         recalcMenge()
         ' The charge is merged into the existing charges rather than appended.
-        Extensions.ChargenEintragCollection.Merge(Me.LagerPosition.ChargenCollection, Extensions.ChargenEintrag.Clone(charge))
+        belnetor.OfficeLine.Integration.Extensions.ChargenEintragCollection.Merge(Me.LagerPosition.ChargenCollection, belnetor.OfficeLine.Integration.Extensions.ChargenEintrag.Clone(charge))
     End Sub
 
     Private Sub recalcMenge()

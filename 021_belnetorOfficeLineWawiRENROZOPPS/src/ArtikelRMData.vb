@@ -6,7 +6,7 @@ Imports Renlarex.Core.Tools
 
 Public Class ArtikelRMData
 
-    Public Shared Function GetRMList(ByVal man As Mandant, ByVal artikel As String, ByVal auspraegungId As Integer, ByVal platzId As Integer, ByVal dateFrom As Date, ByVal dateTo As Date, ByVal artikelRm As RVB.PPS.ArtikelRueckmeldung) As ArtikelRMList
+    Public Shared Function GetRMList(ByVal man As Mandant, ByVal artikel As String, ByVal auspraegungId As Integer, ByVal platzId As Integer, ByVal dateFrom As Date, ByVal dateTo As Date, ByVal artikelRm As RENROZO.PPS.ArtikelRueckmeldung) As ArtikelRMList
         Dim list As New ArtikelRMList
         Dim cmd As IGenericCommand = getSelectCommand(man, artikel, auspraegungId, platzId, dateFrom, dateTo, artikelRm.ProposeFaAllLager)
         Using reader As IGenericReader = cmd.ExecuteReader
@@ -23,7 +23,7 @@ Public Class ArtikelRMData
                 ' The batch table is left-joined, so postings without batches give one row
                 ' with an empty Charge. That row adds no ChargenEintrag.
                 If Not String.IsNullOrWhiteSpace(ConversionHelper.ToString(reader("Charge"))) Then
-                    artikelRm1.LagerPosition.ChargenCollection.Add(New ChargenEintrag() With {
+                    artikelRm1.LagerPosition.ChargenCollection.Add(New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag() With {
                         .Charge = ConversionHelper.ToString(reader("Charge")),
                         .Menge = ConversionHelper.ToDecimal(reader("ChargeMenge"))
                     })
@@ -36,7 +36,7 @@ Public Class ArtikelRMData
     ''' <summary>
     ''' The storage place and quantity come from the first row read for a posting.
     ''' </summary>
-    Private Shared Function initNewArtikelRm(ByVal reader As IGenericReader, ByVal list As ArtikelRMList, ByVal artikelRm As RVB.PPS.ArtikelRueckmeldung) As ArtikelRM
+    Private Shared Function initNewArtikelRm(ByVal reader As IGenericReader, ByVal list As ArtikelRMList, ByVal artikelRm As RENROZO.PPS.ArtikelRueckmeldung) As ArtikelRM
         Dim newArtikelRm As New ArtikelRM(artikelRm.DezimalstellenBasis, artikelRm.DezimalstellenLager, artikelRm.UmrechnungsfaktorLME)
         newArtikelRm.RueckmeldungId = ConversionHelper.ToInt32(reader("RueckmeldungId"))
         newArtikelRm.FaBelId = ConversionHelper.ToInt32(reader("BelId"))

@@ -5,8 +5,8 @@ Imports belnetor.OfficeLine.Integration.Extensions
 Public Class ArtikelRMList
     Inherits List(Of ArtikelRM)
 
-    Public Function GetChargeDelta(ByVal charge As String, Optional faBelId As Integer = 0) As ChargenEintrag
-        Dim result = New ChargenEintrag() With {.Charge = charge}
+    Public Function GetChargeDelta(ByVal charge As String, Optional faBelId As Integer = 0) As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag
+        Dim result = New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag() With {.Charge = charge}
 
         Dim AList As IEnumerable(Of ArtikelRM) = Me
         ' A faBelId of zero or less sums the records of every production order.
@@ -78,7 +78,7 @@ Public Class ArtikelRMList
         End If
     End Sub
 
-    Private Sub substructVsCharge(ByVal vs As ArtikelRM, ByVal vsCharge As ChargenEintrag)
+    Private Sub substructVsCharge(ByVal vs As ArtikelRM, ByVal vsCharge As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag)
         'ArtikelRM muss verrechnet werden
         For Each i In Me.Where(Function(x) x.RueckmeldungTyp = ArtikelRM.RueckmeldungTypEnum.Verschrottung And x.DatumZeitStart <= vs.DatumZeitStart And x.ContainsCharge(vsCharge.Charge))
             Dim iCharge = i.LagerPosition.ChargenCollection.First(Function(x) x.Charge.ToLower = vsCharge.Charge.ToLower)

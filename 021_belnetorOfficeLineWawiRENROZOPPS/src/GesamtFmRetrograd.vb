@@ -28,7 +28,7 @@ Public Class GesamtFmRetrograd
         Create(man)
     End Sub
 
-    Public Sub Create(ByVal man As Mandant)
+    Public Sub Create(ByVal man As Mandant) Implements IPpsGesamtFmRetrograd.Create
 
         If man Is Nothing Then Throw New ArgumentNullException("Mandant")
 
@@ -191,7 +191,7 @@ Public Class GesamtFmRetrograd
         Next
     End Sub
 
-    Public Sub ValidateGesamtMA(faBelId As Integer, mitUnterbaugruppen As Boolean) Implements belnetor.OfficeLine.Integration.IPpsGesamtFmRetrograd.ValidateGesamtMA
+    Public Sub ValidateGesamtMA(faBelId As Integer, mitUnterbaugruppen As Boolean)
 
         ' A setting of 0 turns the pallet stock check off.
         If _man.PropertyManager.PropertiesAllUsers.GetInt16(250207803) = 0 Then Return
@@ -223,7 +223,7 @@ Public Class GesamtFmRetrograd
             belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors)
         End Try
     End Sub
-    Public Sub ProcessGesamtFertigMeldung(ByVal faBelIdFrom As Integer, ByVal faBelIdTo As Integer) Implements belnetor.OfficeLine.Integration.IPpsGesamtFmRetrograd.ProcessGesamtFertigMeldung
+    Public Sub ProcessGesamtFertigMeldung(ByVal faBelIdFrom As Integer, ByVal faBelIdTo As Integer)
 
         'sortiert alle Fertigungsaufträge nach Fertigstellungsdatum.
         Dim fas As List(Of Integer) = sortFertigungsauftraege(faBelIdFrom, faBelIdTo)
@@ -261,7 +261,7 @@ Public Class GesamtFmRetrograd
 
     End Sub
 
-    Public Sub ProcessGesamtFertigMeldung(ByVal faBelID As Integer, ByVal lagerPos As LagerPositionWithArtikel, ByVal mitUnterbaugruppen As Boolean, ByVal faBeenden As Boolean) Implements belnetor.OfficeLine.Integration.IPpsGesamtFmRetrograd.ProcessGesamtFertigMeldung
+    Public Sub ProcessGesamtFertigMeldung(ByVal faBelID As Integer, ByVal lagerPos As LagerPositionWithArtikel, ByVal mitUnterbaugruppen As Boolean, ByVal faBeenden As Boolean)
         Try
             Dim fa As New Beleg(_man)
             If Not fa.Load(faBelID) Then Throw New OfficeLineException(25020, fa.Errors.GetDescriptionSummary())

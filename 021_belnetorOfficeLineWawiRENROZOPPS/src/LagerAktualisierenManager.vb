@@ -665,7 +665,7 @@ Public Class LagerAktualisierenManager
         Return rueckmeldung
     End Function
 
-    Private Sub _message_MessageBox(sender As Object, e As MessageBoxEventArgs)
+    Private Sub _message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         Select Case e.MessageNumber
             Case 42700
                 e.Result = MsgBoxResult.Yes

@@ -7,7 +7,7 @@ Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Public Class LagerbestaendeHistorieBuchung
     Private _parent As ArtikelRueckmeldung
     Private _buchungsID As Integer
-    Private _modus As RVB.Basic.abaPpsEnum.LagerAktualisierenHistorie
+    Private _modus As RENROZO.Basic.abaPpsEnum.LagerAktualisierenHistorie
     Private _mengeBasis As Decimal
     Private _mengeLager As Decimal
     Private _collectionKey As String
@@ -31,11 +31,11 @@ Public Class LagerbestaendeHistorieBuchung
     ''' <summary>
     ''' Modus and the quantities can be changed only from within this assembly.
     ''' </summary>
-    Public Property Modus As RVB.Basic.abaPpsEnum.LagerAktualisierenHistorie
+    Public Property Modus As RENROZO.Basic.abaPpsEnum.LagerAktualisierenHistorie
         Get
             Return _modus
         End Get
-        Friend Set(value As RVB.Basic.abaPpsEnum.LagerAktualisierenHistorie)
+        Friend Set(value As RENROZO.Basic.abaPpsEnum.LagerAktualisierenHistorie)
             _modus = value
         End Set
     End Property
@@ -105,7 +105,7 @@ Public Class LagerbestaendeHistorieBuchung
     ''' <summary>
     ''' Parent is required; BuchungsID and Modus are fixed here, the quantities are set afterwards.
     ''' </summary>
-    Public Sub New(ByVal buchungsID As Integer, ByVal modus As RVB.Basic.abaPpsEnum.LagerAktualisierenHistorie, ByVal parent As ArtikelRueckmeldung)
+    Public Sub New(ByVal buchungsID As Integer, ByVal modus As RENROZO.Basic.abaPpsEnum.LagerAktualisierenHistorie, ByVal parent As ArtikelRueckmeldung)
         If parent Is Nothing Then Throw New ArgumentNullException("Artikel-Rückmeldung")
         _parent = parent
         _modus = modus

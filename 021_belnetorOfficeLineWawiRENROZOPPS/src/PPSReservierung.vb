@@ -72,7 +72,7 @@ Public Class PPSReservierung
                     End If
                     .Erfassungsdatum = Today
                     .Benutzer = _man.Benutzer.Name
-                    .Standardtext = RVB.Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(_man, "$PalettenLang$ - Lagerbuchung")
+                    .Standardtext = RENROZO.Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(_man, "$PalettenLang$ - Lagerbuchung")
                     .Memo = palManagerList.ToString
                     .SaveJob()
                 End With

@@ -10,4 +10,11 @@ Module basTools
         If sema Is Nothing Then Return
         sema.Dispose()
     End Sub
+
+    ''' <summary>
+    '''     The error logging 021's callers reach as LogError: that of 011's Integration.Tools
+    ''' </summary>
+    Public Sub LogError(ByVal ex As System.Exception, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo)
+        belnetor.OfficeLine.Integration.Tools.LogError(ex, errors)
+    End Sub
 End Module

@@ -10,6 +10,8 @@ namespace belnetor.RENROZO.Paletten
         // name of 094 (applicator import): a plain load carrier
         Typ1_Normal = Ladungstraeger,
         // name of 078
-        Allgemein = Ladungstraeger
+        Allgemein = Ladungstraeger,
+        // name of 020 (weights of a document's pallets)
+        Palette = Ladungstraeger
     }
 }

@@ -23,7 +23,11 @@ namespace belnetor.Sage100.Integration.Pps
 		/// <summary>
 		/// Standorteinstellungen berücksichtigen
 		/// </summary>
-		StandortArtikelbezogen = 2
+		StandortArtikelbezogen = 2,
+		// names of 021 (GesamtFmRetrograd)
+		Artikelstamm = Artikelbezogen,
+		ImmerGesamtFM = StandortImmerRetrogradBuchen,
+		StandortFaGruppe = StandortArtikelbezogen
 	}
 	
 	/// <summary>

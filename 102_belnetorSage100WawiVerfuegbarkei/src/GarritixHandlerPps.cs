@@ -6,6 +6,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
+using GarritixContextParameterBag = Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag;
 using Renlarex.OfficeLine.Shared;
 using Renlarex.OfficeLine.Shared.Customizing;
 

@@ -4,6 +4,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Wawi.BelegEngine;
 using belnetor.Sage100.Integration.Telrirel;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
+using GarritixContextParameterBag = Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using belnetor.Sage100.Wawi.Chargenkosten.Configuration;
 using belnetor.Sage100.Wawi.Chargenkosten.Logic;

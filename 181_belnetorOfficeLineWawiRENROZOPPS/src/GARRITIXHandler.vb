@@ -135,7 +135,7 @@ Public Class GARRITIXHandler
             rueckmeldung.Lagerplaetze.Add(lander, lander.Kurzbezeichnung)
         End If
         Dim palettenManager = Paletten.BasicFunctions.GetPalettenManager(context.Mandant, rueckmeldung)
-        If palettenManager.IgnoreGARRITIX = False Then palettenManager.IgnoreGARRITIX = ConversionHelper.ToBoolean(belnetor.OfficeLine.Conversion.ReflectionHelper.GetPropertyValue(rueckmeldung, "IsInSaveProcess"))
+        If palettenManager.IgnoreGARRITIX = False Then palettenManager.IgnoreGARRITIX = ConversionHelper.ToBoolean(belnetor.Shared.Tools.ReflectionHelper.GetPropertyValue(rueckmeldung, "IsInSaveProcess"))
         Dim palOriginal As Paletten.PalettenCollection = Nothing
         If palettenManager.IgnoreGARRITIX = False Then
             palettenManager.BehaviorConfig.Reverce()
@@ -371,7 +371,7 @@ Public Class GARRITIXHandler
                                     Dim lagerPlatzCopy As New LagerEngine.LagerPosition
                                     lagerPlatzCopy.ChargenCollection = New LagerEngine.ChargenEintragCollection
                                     lagerPlatzCopy.MengeBasis = mengeBasisNochZurueckbuchen
-                                    lagerPlatzCopy.Menge = ahol.GetMenge(mengeBasisNochZurueckbuchen)
+                                    lagerPlatzCopy.Menge = ahol.GetMenge(mengeBasisNochZurueckbuchen, Renlarex.OfficeLine.Engine.ArtikelMengenart.LagerMengeneinheit)
                                     lagerPlatzCopy.PlatzHandle = rm.Lagerplaetze(0).PlatzHandle ' ins Warenlager zurückbuchen (geht ja nur ums Saldieren!!!)
                                     Dim garritix As Decimal = mengeBasisNochZurueckbuchen
                                     For Each co In lp.ChargenCollection ' für BME aus palette die mengen gegenprüfen und ggf. korrigieren
@@ -551,7 +551,7 @@ Public Class GARRITIXHandler
 
                         If verfuegbareMengeBasis > 0 And mengeBasisNochVerteilen > 0 Then
                             Dim mengeBasisFuerPlatz = Math.Min(verfuegbareMengeBasis, mengeBasisNochVerteilen)
-                            Dim mengeFuerPlatz = ahol.GetMenge(mengeBasisFuerPlatz)
+                            Dim mengeFuerPlatz = ahol.GetMenge(mengeBasisFuerPlatz, Renlarex.OfficeLine.Engine.ArtikelMengenart.LagerMengeneinheit)
 
                             'Anpassung von LagerplatzHandle
                             If rueckmeldung.LagerplatzHandle <> platzID AndAlso rueckmeldung.Lagerplaetze.Count = 0 Then rueckmeldung.LagerplatzHandle = platzID
@@ -582,7 +582,7 @@ Public Class GARRITIXHandler
                     If lp.PlatzHandle = lpBackup Then ' in Lagerplatztabelle vorhanden, Anpassung reicht
                         anpassungVorgarbe = True
                         lp.MengeBasis += mengeBasisNochVerteilen
-                        lp.Menge += ahol.GetMenge(mengeBasisNochVerteilen)
+                        lp.Menge += ahol.GetMenge(mengeBasisNochVerteilen, Renlarex.OfficeLine.Engine.ArtikelMengenart.LagerMengeneinheit)
                         Exit For
 
                     End If
@@ -595,7 +595,7 @@ Public Class GARRITIXHandler
                     Dim lp = New LagerEngine.LagerPosition
                     lp.PlatzHandle = lpBackup
                     lp.Kurzbezeichnung = Renlarex.OfficeLine.Wawi.Tools.LagerHelper.GetLagerkennung(man, lp.PlatzHandle)
-                    lp.Menge = ahol.GetMenge(mengeBasisNochVerteilen)
+                    lp.Menge = ahol.GetMenge(mengeBasisNochVerteilen, Renlarex.OfficeLine.Engine.ArtikelMengenart.LagerMengeneinheit)
                     lp.MengeBasis = mengeBasisNochVerteilen
                     rueckmeldung.Lagerplaetze.Add(lp, lp.Kurzbezeichnung)
                 End If
@@ -647,7 +647,7 @@ Public Class GARRITIXHandler
         End If
         Dim palettenManager = Paletten.BasicFunctions.GetPalettenManager(context.Mandant, rueckmeldung)
         If palettenManager.IgnoreGARRITIX Then Return True
-        Dim positionReferencen As Paletten.PalettePosReferenceCollection = Paletten.PalPosReferenceDataProvider.GetPalPosReferencen(context.Mandant, rueckmeldung)
+        Dim positionReferencen As belnetor.OfficeLine.Integration.Paletten.PalettePosReferenceCollection = Paletten.PalPosReferenceDataProvider.GetPalPosReferencen(context.Mandant, rueckmeldung)
         Dim palettenListe = Paletten.PalettenDataProvider.GetPaletten(context.Mandant, rueckmeldung)
         If positionReferencen.Count > 0 And palettenListe.Count = 0 Then
             'the collection must be filled with the values from the base device
@@ -656,7 +656,7 @@ Public Class GARRITIXHandler
             RemovePalettenFromRM(palettenManager, rueckmeldung, palettenListe)
             'Paletten erzeugen
             Paletten.PalettenDataProvider.GetPaletten(context.Mandant, rueckmeldung).Clear()
-            For Each ppr As Paletten.PalettePosReference In positionReferencen
+            For Each ppr As belnetor.OfficeLine.Integration.Paletten.PalettePosReference In positionReferencen
                 Dim ppEntity = palettenManager.GetPalettePos(ppr.Versandeinheit, ppr.BelegJahr, ppr.StId)
                 palettenManager.AddPalette(ppEntity, ppr.ReservedLagerPos, Nothing, Nothing, rueckmeldung)
             Next
@@ -944,7 +944,7 @@ Public Class GARRITIXHandler
         End If
 
 
-        lp.Menge = artikelHelper.GetMenge(lp.MengeBasis)
+        lp.Menge = artikelHelper.GetMenge(lp.MengeBasis, Renlarex.OfficeLine.Engine.ArtikelMengenart.LagerMengeneinheit)
 
         Return lp
 

@@ -11,15 +11,15 @@ Public Class PalettenRMHandler
 
     Public Shared Sub HandleRMBeforeSave(man As Mandant, rm As Rueckmeldung)
         'falls im Prioritaetenmanagement zugegeben, kann Palettenhandling ignoriert werden.
-        Dim mgr As PalettenManager = BasicFunctions.GetPalettenManager(man, rm)
+        Dim mgr As PalettenManager = Paletten.BasicFunctions.GetPalettenManager(man, rm)
         If mgr.IgnoreGARRITIX Then Return
 
         ' The return handling reads ChargenCollection.Count, so the collections must not be
         ' Nothing.
         initLagerplaetzeDefaults(rm)
 
-        If rm.RueckmeldungTyp = Rueckmeldung.RueckmeldungTypEnum.Einlagerung Then
-        ElseIf rm.RueckmeldungTyp = Rueckmeldung.RueckmeldungTypEnum.VertrieblicheRetoure Then
+        If rm.RueckmeldungTyp = Renlarex.OfficeLine.Pps.Pelriro.RueckmeldungTypEnum.Einlagerung Then
+        ElseIf rm.RueckmeldungTyp = Renlarex.OfficeLine.Pps.Pelriro.RueckmeldungTypEnum.VertrieblicheRetoure Then
             handleRMVSBeforeSave(man, rm)
         End If
 
@@ -37,7 +37,7 @@ Public Class PalettenRMHandler
 #Region "VS"
 
     Private Shared Sub handleRMVSBeforeSave(man As Mandant, rm As Rueckmeldung)
-        Dim palMgr As PalettenManager = BasicFunctions.GetPalettenManager(man, rm)
+        Dim palMgr As PalettenManager = Paletten.BasicFunctions.GetPalettenManager(man, rm)
         If palMgr.IgnoreGARRITIX Then Return
 
 
@@ -171,7 +171,7 @@ Public Class PalettenRMHandler
         sb.Append("    and pp.Belegjahr = ppc.Belegjahr")
         sb.Append("    and pp.StID = ppc.StID")
 
-        sb.AppendFormat(" where r.Mandant = {0} and r.Typ in ({1}, {2}) ", man.Id, CShort(Rueckmeldung.RueckmeldungTypEnum.Einlagerung), CShort(Rueckmeldung.RueckmeldungTypEnum.VertrieblicheRetoure))
+        sb.AppendFormat(" where r.Mandant = {0} and r.Typ in ({1}, {2}) ", man.Id, CShort(Renlarex.OfficeLine.Pps.Pelriro.RueckmeldungTypEnum.Einlagerung), CShort(Renlarex.OfficeLine.Pps.Pelriro.RueckmeldungTypEnum.VertrieblicheRetoure))
 
 
         sb.AppendFormat(" and r.BelId = {0} ", faBelId)

@@ -1260,6 +1260,12 @@ Public Class GesamtRueckmeldung
         Standard = RestZuSoll
         ' name of 078 (online production): the remainder with every completion
         BeiJederRueckmeldung = RestZuSoll
+        ' names of 021 (GesamtFmRetrograd): the full quantity once, the target of the reported quantity, the
+        ' target of the whole calculation, no material booking
+        MaterialFertigmengeEntnehmen = IstGleichSollBeiNichtVorhandenerRueckmeldung
+        MaterialRMSollEntnehmen = RestZuSoll
+        MaterialGesamtkalkulationSollEntnehmen = 8
+        KeineBuchung = 9
     End Enum
 
 End Class

@@ -26,6 +26,9 @@ Partial Public Class Rueckmeldung
         Neuanlage = 0
         Aendern = 1
         Loeschen = 2
+        ' names of 181 (pallets of feedbacks): a new feedback, a cancelled one
+        Neu = Neuanlage
+        Storno = Loeschen
     End Enum
 
     Public Enum MaterialEntnahmeArten As Short

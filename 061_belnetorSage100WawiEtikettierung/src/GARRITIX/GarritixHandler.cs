@@ -11,6 +11,7 @@ using belnetor.Sage100.RealTimeData.Helper;
 using Renlarex.Core.Tools;
 using belnetor.Sage100.Wawi.Etikettierung.Helper;
 using Renlarex.OfficeLine.Pps.RueckmeldungEngine;
+using GarritixContextParameterBag = Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag;
 using belnetor.Sage100.Integration.Pps;
 using Renlarex.OfficeLine.Pps.Fertigungsauftrag;
 using belnetor.Sage100.Wawi.Etikettierung.BusinessLogic;

@@ -6,6 +6,8 @@ namespace Renlarex.OfficeLine.Engine
         Kurztext = 0,
         Langtext = 1,
         // the RENROZO batches (086) ask for the text in the user's language
-        LanguageDependent = 2
+        LanguageDependent = 2,
+        // name of 021 (the matchcode of a feedback article): the variant's short description
+        Description = Kurztext
     }
 }

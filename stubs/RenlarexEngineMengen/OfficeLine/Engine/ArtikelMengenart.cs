@@ -58,6 +58,10 @@ namespace Renlarex.OfficeLine.Engine
         Verkaufsmengeneinheit = VerpackungsMengeneinheit,
         VerpackungseinheitVK = VerpackungsMengeneinheitVK,
         Handelsmengen = VerpackungsMengeneinheit,
-        Artikelmengenart_Stueckzahl = Basismengeneinheit
+        Artikelmengenart_Stueckzahl = Basismengeneinheit,
+        // name of 021 (internal production orders): the unit a production order counts in, its stock unit
+        OF = LagerMengeneinheit,
+        // name of 181: the quantity of a stock position as booked, in the stock unit
+        Realmenge = LagerMengeneinheit
     }
 }

@@ -40,7 +40,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public bool IstBeendet { get; set; }
         public BelegPositionCollection Positionen { get; } = new BelegPositionCollection();
         /// <summary>The sub-assembly orders (same structure) when loaded with them.</summary>
-        public List<Beleg> Belege { get; } = new List<Beleg>();
+        public BelegCollection Belege { get; } = new BelegCollection();
         /// <summary>The order's originators (ELBELORPpsFaBelegeBedarfVerursacher), read by Load, written by Save.</summary>
         public BelegVerursacherCollection VerursacherCollection { get; set; } = new BelegVerursacherCollection();
         public ApplicationStateInfo Errors { get; } = new ApplicationStateInfo();
@@ -64,10 +64,10 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public int VerursacherHandle { get; set; }
         /// <summary>The order's user-defined fields (USER_ columns of ELBELORPpsFaBelege), read by Load.</summary>
         public UserDefinedFieldCollection UserDefinedFields { get; } = new UserDefinedFieldCollection();
-        /// <summary>The value of the user-defined field <paramref name="name"/>.</summary>
-        public object UserDefinedField(string name) => UserDefinedFields[name]?.Value;
+        /// <summary>UserDefinedField(name): the value of the user-defined field <paramref name="name"/>, which VB reads and sets.</summary>
+        public Renlarex.OfficeLine.Wawi.BelegEngine.UserPropertyAccessor UserDefinedField => new Renlarex.OfficeLine.Wawi.BelegEngine.UserPropertyAccessor(UserDefinedFields);
         /// <summary>The indexed UserDefinedField in the form C# callers write it (101); setting a field it does not have adds it.</summary>
-        public object get_UserDefinedField(string name) => UserDefinedField(name);
+        public object get_UserDefinedField(string name) => UserDefinedFields[name]?.Value;
         public void set_UserDefinedField(string name, object value)
         {
             var f = UserDefinedFields[name];
@@ -177,6 +177,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 Kostentraeger = ConversionHelper.ToString(r["Kostentraeger"]);
                 VerursacherTyp = (Renlarex.OfficeLine.Wawi.Tools.DispositionBedarfsverursacher)ConversionHelper.ToInt16(r["VerursacherTyp"]);
                 VerursacherHandle = ConversionHelper.ToInt32(r["VerursacherID"]);
+                IstGesperrt = !ConversionHelper.IsNullValue(r["IstGesperrt"]) && r.GetDBBoolean("IstGesperrt");
+                Aenderungsindex = ConversionHelper.ToInt16(r["AenderungsIndex"]);
                 UserDefinedFields.Clear();
                 for (int i = 0; i < r.FieldCount; i++)
                     if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
@@ -199,6 +201,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                     var sub = new Beleg(_mandant);
                     if (sub.Load(id, false)) Belege.Add(sub);
                 }
+                LinkUnterbaugruppen();
             }
             return true;
         }
@@ -234,10 +237,11 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         }
 
         /// <summary>Schedules the order: without a capacity plan the end date is the start date.</summary>
-        public void Terminieren()
+        public bool Terminieren()
         {
             if (SollStarttermin == default(DateTime)) SollStarttermin = DateTime.Today;
             if (SollEndtermin < SollStarttermin) SollEndtermin = SollStarttermin;
+            return true;
         }
 
         public bool Save() => Save(false);
@@ -362,6 +366,59 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             IstBeendet = false;
             if (mitUnterbaugruppen) foreach (var b in Belege) b.Reaktivieren(false, mitTransaktion, silent);
             return true;
+        }
+        /// <summary>The order whose position this sub-assembly order makes (set when the structure is loaded), null for the top order.</summary>
+        public Beleg ParentBeleg { get; set; }
+        /// <summary>The handle of the parent's position this sub-assembly order makes (set with ParentBeleg).</summary>
+        public int VerursacherPositionsHandleIntern { get; set; }
+        /// <summary>Book the capacity load (dispatching) when the order is loaded into production.</summary>
+        public bool EinlastenBelegungDispo { get; set; }
+        public short Aenderungsindex { get; set; }
+        public bool IstGesperrt { get; set; }
+
+        /// <summary>Load with the order above it: mitOberbeleg also loads the order whose position makes this one
+        /// (BelIDNachfolger), itself with its structure, and sets ParentBeleg.</summary>
+        public bool Load(int belegHandle, bool mitUnterbaugruppen, bool mitOberbeleg)
+        {
+            if (!Load(belegHandle, mitUnterbaugruppen)) return false;
+            if (!mitOberbeleg) return true;
+            var cmd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT BelID, BelPosID FROM ELBELORPpsFaBelegePositionen WHERE Mandant = @man AND BelIDNachfolger = @id AND BelID <> @id");
+            cmd.AppendInParameter("man", typeof(short), _mandant.Id);
+            cmd.AppendInParameter("id", typeof(int), belegHandle);
+            int parentId = 0, parentPos = 0;
+            using (var r = cmd.ExecuteReader())
+                if (r.Read()) { parentId = r.GetInt32("BelID"); parentPos = r.GetInt32("BelPosID"); }
+            if (parentId == 0) return true;
+            var parent = new Beleg(_mandant);
+            if (!parent.Load(parentId, false, true)) return true;
+            ParentBeleg = parent;
+            VerursacherPositionsHandleIntern = parentPos;
+            return true;
+        }
+
+        /// <summary>Deletes the order (and with mitUnterbaugruppen its sub-assembly orders) from the database at once.</summary>
+        public bool Delete(bool mitUnterbaugruppen) => Delete(mitUnterbaugruppen, false);
+
+        public bool Delete(bool mitUnterbaugruppen, bool mitTransaktion)
+        {
+            if (mitUnterbaugruppen) foreach (var b in Belege) b.Delete(false, mitTransaktion);
+            Delete();
+            return Save(false);
+        }
+
+        /// <summary>Links each loaded sub-assembly order to the order and position that make it (ParentBeleg).</summary>
+        private void LinkUnterbaugruppen()
+        {
+            var all = new List<Beleg> { this };
+            all.AddRange(Belege);
+            foreach (var sub in Belege)
+                foreach (var b in all)
+                    foreach (var p in b.Positionen)
+                        if (b != sub && p.BelegHandleNachfolgerIntern == sub.BelegHandle)
+                        {
+                            sub.ParentBeleg = b;
+                            sub.VerursacherPositionsHandleIntern = p.BelegPositionsHandle;
+                        }
         }
 }
 }

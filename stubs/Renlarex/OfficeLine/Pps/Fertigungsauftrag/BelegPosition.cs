@@ -39,6 +39,13 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             RessourceNummerAG = r.GetString("RessourceNummerAg");
             BelegHandleNachfolgerIntern = r.GetInt32("BelIDNachfolger");
             Bedarfstermin = r.GetDateTime("Bedarfstermin");
+            BelegHandleNachfolger = BelegHandleNachfolgerIntern;
+            Stueckzeit = r.GetDecimal("Stueckzeit");
+            SollStarttermin = r.GetDateTime("Sollstarttermin");
+            SollEndtermin = r.GetDateTime("Sollendtermin");
+            for (int i = 0; i < r.FieldCount; i++)
+                if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
+                    UserProperties.Add(new UserDefinedField(r.GetName(i), r.GetName(i), 0, false, null, true, null) { Value = r.IsDBNull(i) ? null : r.GetValue(i) });
         }
 
         /// <summary>The date the material of the position is needed (101).</summary>
@@ -51,8 +58,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public Dictionary<string, object> UserDefinedPropertiesChanged { get; } = new Dictionary<string, object>();
 
         public void set_UserDefinedProperty(string name, object value) => UserDefinedPropertiesChanged[name] = value;
-        /// <summary>UserDefinedProperty(name) (015): the value of a user field set on the position, null when none is set.</summary>
-        public object UserDefinedProperty(string name) => UserDefinedPropertiesChanged.TryGetValue(name, out var v) ? v : null;
+        /// <summary>UserDefinedProperty(name) (015, 021): the value of a user field set on the position (else as loaded), which VB also sets.</summary>
+        public UserDefinedPropertyAccessor UserDefinedProperty => new UserDefinedPropertyAccessor(this);
         /// <summary>The factor of the stock unit (015's name of Umrechnungsfaktor).</summary>
         public decimal UmrechnungsfaktorLME { get => Umrechnungsfaktor; set => Umrechnungsfaktor = value; }
 
@@ -112,6 +119,38 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             // names of the availability check (101): the material's variant, the position number as shown
         public string Variante { get; set; } = string.Empty;
         public string PositionExtern => Position.ToString();
-        public string PositionExternAnzeige => Position.ToString();
+        public string PositionExternAnzeige { get => _positionExternAnzeige ?? Position.ToString(); set => _positionExternAnzeige = value; }
+        private string _positionExternAnzeige;
+        /// <summary>The saved production order that makes this position's material (BelIDNachfolger), 0 for none.</summary>
+        public int BelegHandleNachfolger { get; set; }
+        /// <summary>The work place position an operation position belongs to, 0 for none.</summary>
+        public int BelegPositionsHandleArbeitsplatz { get; set; }
+        /// <summary>The position's user fields (USER_ columns of ELBELORPpsFaBelegePositionen), read with the order.</summary>
+        public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
+        /// <summary>The time per piece of an operation.</summary>
+        public decimal Stueckzeit { get; set; }
+        public DateTime SollStarttermin { get; set; }
+        public DateTime SollEndtermin { get; set; }
+
+        /// <summary>Makes the position a new, empty position of the company.</summary>
+        public void Initialize(Mandant mandant)
+        {
+            BelegHandle = 0;
+            BelegPositionsHandle = 0;
+            UserProperties.Clear();
+            UserDefinedPropertiesChanged.Clear();
+        }
+
+        /// <summary>Copies the values of <paramref name="source"/> (not its handles) onto this position.</summary>
+        public void CopyValues(BelegPosition source)
+        {
+            foreach (var pi in typeof(BelegPosition).GetProperties())
+                if (pi.CanRead && pi.CanWrite && pi.GetIndexParameters().Length == 0
+                    && pi.Name != nameof(BelegHandle) && pi.Name != nameof(BelegPositionsHandle) && pi.Name != nameof(BelegPositionsHandleIntern))
+                    pi.SetValue(this, pi.GetValue(source));
+            foreach (var f in source.UserProperties)
+                UserProperties.Add(new UserDefinedField(f.Name, f.Name, 0, false, null, true, null) { Value = f.Value });
+            foreach (var kv in source.UserDefinedPropertiesChanged) UserDefinedPropertiesChanged[kv.Key] = kv.Value;
+        }
 }
 }

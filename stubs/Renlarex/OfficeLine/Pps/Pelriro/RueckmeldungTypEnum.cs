@@ -20,6 +20,9 @@ namespace Renlarex.OfficeLine.Pps.Pelriro
         Verschnitt = 7,
         Notiz = 9,
         // name of the MDE release (015): a material issue
-        Abgang = Artikelentnahme
+        Abgang = Artikelentnahme,
+        // names of 181 (pallets of production): the receipt of the finished article, the scrap booked back (VS)
+        Einlagerung = Fertigmeldung,
+        VertrieblicheRetoure = Verschnitt
     }
 }

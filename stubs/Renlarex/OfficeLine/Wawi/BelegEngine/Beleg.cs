@@ -48,6 +48,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool IstPelriroLoeschbar { get; set; }
         public short EmpfaengerTyp { get; set; }
         public short BelegartwechselMode { get; set; }
+        /// <summary>The document is being taken over from its reference document (a transformation), set by the engine.</summary>
+        public bool IstBeleguebernahme { get; set; }
     }
 
     /// <summary>A process (Vorgang) the document belongs to.</summary>

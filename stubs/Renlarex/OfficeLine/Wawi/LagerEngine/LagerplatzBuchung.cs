@@ -271,5 +271,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
         public DateTime Eingangsdatum { get; set; }
         /// <summary>The booking heeds pending (not yet booked) bookings; the stand-in books each booking at once, so there are none.</summary>
         public bool CheckSchwebendeBuchung { get; set; }
+        /// <summary>The purchase / sales document position a booking of a document belongs to, 0 for a plain stock booking.</summary>
+        public int EKBelegPositionsHandle { get; set; }
+        public int VKBelegPositionsHandle { get; set; }
     }
 }
