@@ -1,7 +1,7 @@
 Imports Renlarex.Core
 Imports Renlarex.OfficeLine
 
-Module basTools
+Public Module basTools
     ''' <summary>
     '''     Dispose Semaphore
     ''' </summary>
@@ -17,4 +17,11 @@ Module basTools
     Public Sub LogError(ByVal ex As System.Exception, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo)
         belnetor.OfficeLine.Integration.Tools.LogError(ex, errors)
     End Sub
+
+    ''' <summary>
+    '''     A number of pallets as the rough plan (022) keeps it: two decimals
+    ''' </summary>
+    Public Function FormatAnzahlPaletten(ByVal anzahl As Decimal) As Decimal
+        Return Math.Round(anzahl, 2, MidpointRounding.AwayFromZero)
+    End Function
 End Module

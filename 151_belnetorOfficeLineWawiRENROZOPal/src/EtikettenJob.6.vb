@@ -71,13 +71,13 @@ Partial Public Class EtikettenJob
       For i As Integer = 1 To anzahl
         Dim palette As Palette
         palette = Nothing
-        palettenID = Wawi.RVB.Paletten.BasicFunctions.GetNextPalettennummer(_man, ConversionHelper.ToInt16(maschinenNummerString), Nothing, False, Errors)
-        versandeinheit = Wawi.RVB.Paletten.BasicFunctions.PalettenID2Versandeinheit(_man, palettenID, 0)
+        palettenID = Wawi.RENROZO.Paletten.BasicFunctions.GetNextPalettennummer(_man, ConversionHelper.ToInt16(maschinenNummerString), Nothing, False, Errors)
+        versandeinheit = Wawi.RENROZO.Paletten.BasicFunctions.PalettenID2Versandeinheit(_man, palettenID, 0)
         ' If the pallet unit already exists for Belegjahr, an error is added and the pallets
         ' built so far are returned. ExecuteAfterOL and the copy of PalettenManager errors are
         ' skipped on this path, so callers must check Errors and not only the count.
         If PalettenDataProvider.PaletteExists(_man, versandeinheit, Belegjahr) Then
-          Errors.AppendError(25020, String.Format(My.Resources.Resources.ErrorPaletteBereitsVorhanden, Wawi.RVB.Paletten.BasicFunctions.FormatVersandeinheit(_man, versandeinheit)))
+          Errors.AppendError(25020, String.Format(My.Resources.Resources.ErrorPaletteBereitsVorhanden, Wawi.RENROZO.Paletten.BasicFunctions.FormatVersandeinheit(_man, versandeinheit)))
           Return palettenCollection
         End If
         palette = PalettenManager.GetNewPalette(versandeinheit, Belegjahr, ConversionHelper.ToInt16(maschinenNummerString))
@@ -93,9 +93,9 @@ Partial Public Class EtikettenJob
           End If
           .Herstellungsdatum = Now
           .MaschinenNummer = maschinenNummerString
-          .SchichtId = Wawi.RVB.Basic.BasicFunctions.CurrentSchichtID(_man)
-          .Schichtart = Wawi.RVB.Basic.BasicFunctions.CurrentSchichtArt(_man)
-          .Schichtnummer = Wawi.RVB.Basic.BasicFunctions.CurrentSchichtNummer(_man)
+          .SchichtId = Wawi.RENROZO.Basic.BasicFunctions.CurrentSchichtID(_man)
+          .Schichtart = Wawi.RENROZO.Basic.BasicFunctions.CurrentSchichtArt(_man)
+          .Schichtnummer = Wawi.RENROZO.Basic.BasicFunctions.CurrentSchichtNummer(_man)
           .HergestelltVon = _man.PropertyManager.PropertiesAllUsers.GetString(250203921, "")
           ' An empty or whitespace-only property falls back to the connection name.
           If String.IsNullOrWhiteSpace(.HergestelltVon) Then
@@ -310,11 +310,11 @@ Partial Public Class EtikettenJob
     ' Both IDs are reset first, so outside the VAR_PROD_BRARARIX variant they are always 0.
     _ppsVkVerursacherBelPosId = 0
     _ppsVkVerursacherVorId = 0
-    If VarianteProduktion <> Wawi.RVB.Basic.abaEnum.VAR_PROD_BRARARIX Then
+    If VarianteProduktion <> Wawi.RENROZO.Basic.abaEnum.VAR_PROD_BRARARIX Then
       Exit Sub
     End If
-    _ppsVkVerursacherBelPosId = Wawi.RVB.Paletten.BasicFunctions.LookupPpsVkVerursacherBelPosID(_man, _faId)
-    _ppsVkVerursacherVorId = Wawi.RVB.Paletten.BasicFunctions.LookupPpsVkVerursacherVorID(_man, _ppsVkVerursacherBelPosId)
+    _ppsVkVerursacherBelPosId = Wawi.RENROZO.Paletten.BasicFunctions.LookupPpsVkVerursacherBelPosID(_man, _faId)
+    _ppsVkVerursacherVorId = Wawi.RENROZO.Paletten.BasicFunctions.LookupPpsVkVerursacherVorID(_man, _ppsVkVerursacherBelPosId)
   End Sub
 #End Region
 
@@ -343,7 +343,7 @@ Partial Public Class EtikettenJob
           If whereMaschine.Length > 0 Then
             whereMaschine.Append(" OR ")
           End If
-          whereMaschine.Append(Wawi.RVB.Basic.BasicFunctions.GetClause4Maschinennummer(arb, "abaPalettenEtikettenJobs.MaschinenNr"))
+          whereMaschine.Append(Wawi.RENROZO.Basic.BasicFunctions.GetClause4Maschinennummer(arb, "abaPalettenEtikettenJobs.MaschinenNr"))
         End If
       Next i
     End If

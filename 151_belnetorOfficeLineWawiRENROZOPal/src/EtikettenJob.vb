@@ -786,7 +786,7 @@ Partial Public Class EtikettenJob
     Public MitChargenTmp As Boolean
     Public MitSerienNummerTmp As Boolean
     Public MitLagerfuehrungTmp As Boolean
-    Public AdminModeTmp As PAL_ETI_ASSIST_MODES
+    Public AdminModeTmp As EtikettenEnum.PAL_ETI_ASSIST_MODES
     Public Arbeitsplatz As String
     Public ArbeitsplatzAktiv As String
     Public Mitarbeiter As String

@@ -5,7 +5,6 @@ Imports Renlarex.OfficeLine.Data
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Imports Renlarex.OfficeLine.Pps.RueckmeldungEngine
 Imports belnetor.OfficeLine.Integration
-Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten.Tools
 Imports abaEnum = belnetor.OfficeLine.Wawi.RENROZO.Basic.abaEnum
 
 ''' <summary>

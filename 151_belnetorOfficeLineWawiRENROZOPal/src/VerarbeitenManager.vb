@@ -1642,7 +1642,7 @@ Public Class VerarbeitenManager
     ''' Answers fixed message numbers automatically so a booking never waits for input. 41183
     ''' and 41184 get No; the other listed numbers get Yes; any other number keeps its default.
     ''' </summary>
-    Private Sub _message_MessageBox(sender As Object, e As MessageBoxEventArgs)
+    Private Sub _message_MessageBox(sender As Object, e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
         Select Case e.MessageNumber
             Case 42700
                 e.Result = MsgBoxResult.Yes

@@ -145,7 +145,7 @@ Namespace BusinessLogic
             Dim column As Integer = 5
             ' Intervals are taken from the first article of the first work centre, the same source
             ' as the header columns.
-            Dim ersterArtikel As GrobplanApArtikel = Me.GrobplanApCollection(0).GrobplanApArtikelCollection(0)
+            Dim ersterArtikel As GrobplanApArtikel = Me.GrobplanApCollection.Item(0).GrobplanApArtikelCollection(0)
             For Each gApAI As GrobplanApArtikelIntervall In ersterArtikel.GrobplanApArtikelIntervallCollection
                 ' Per interval three columns are written, matching the header: pallets, quantity
                 ' and quantity in the FA unit.
@@ -270,7 +270,7 @@ Namespace BusinessLogic
                 ' The week headers come only from the first article of the first work centre.
                 ' Every article is expected to carry the same intervals in the same order, or its
                 ' values shift against these headers.
-                For Each gAp As GrobplanApArtikelIntervall In Me.GrobplanApCollection(0).GrobplanApArtikelCollection(0).GrobplanApArtikelIntervallCollection
+                For Each gAp As GrobplanApArtikelIntervall In Me.GrobplanApCollection.Item(0).GrobplanApArtikelCollection(0).GrobplanApArtikelIntervallCollection
                     wSheet.Cells(row, column) = gAp.KalenderwocheFormatted
                     wSheet.Range(wSheet.Cells(row, column), wSheet.Cells(row, column + 2)).Merge()
                     wSheet.Cells(row + 1, column) = gAp.Memo

@@ -328,7 +328,7 @@ Namespace BusinessLogic
               ' transaction.
               If _grobplanArtikelKw.Intervall.Intervall <> intervall Then Continue For
 
-              SaveReihenfolge(Man, _grobplanArtikelKw)
+              DataAccess.GrobplanDataProvider.SaveReihenfolge(Man, _grobplanArtikelKw)
             Next
           Next
         Next

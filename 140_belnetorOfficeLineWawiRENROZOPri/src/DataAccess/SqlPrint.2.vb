@@ -6,7 +6,7 @@ Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 
 Namespace DataAccess
-	Public Class SqlPrint
+	Partial Public Class SqlPrint
 		''' <summary>
 		''' Diese Funktion übernimmt die Rückmeldung der Inhalte der Palette
 		''' </summary>

@@ -13,7 +13,7 @@ Namespace DataAccess
 	'!---------------------------------------------------------------------------
 	'! Die Klasse Funktionen dieser Klasse führen die über Datenbankbefehle aus
 	'!---------------------------------------------------------------------------
-	Public Class SqlPrint
+	Partial Public Class SqlPrint
 
 		'!--------------------------------------------------------------------------------------
 		'! 1. Funktion : PalettePrintSaveCommand
@@ -114,7 +114,7 @@ Namespace DataAccess
 		''' position by Versandeinheit, Belegjahr and StID. This is a plain insert, so two calls
 		''' with the same batch give two rows.
 		''' </summary>
-		Public Shared Function PalettePositionChargePrintSaveCommand(ByVal palPos As PalettePosition, ByVal charge As Paletten.Charge, ByVal printEngine As PrintEngineBelegAbf) As IGenericCommand
+		Public Shared Function PalettePositionChargePrintSaveCommand(ByVal palPos As PalettePosition, ByVal charge As belnetor.OfficeLine.Integration.Charge, ByVal printEngine As PrintEngineBelegAbf) As IGenericCommand
 
 			Dim insertCommandText As New System.Text.StringBuilder
 
@@ -763,7 +763,7 @@ Namespace DataAccess
 			UserFieldsFillCommand(palPos.UserProperties, "AbaPrintPalettenPos", printEngine, command)
 		End Sub
 
-		Private Shared Sub PalettePositionChargePrintFillCommand(ByVal palPos As PalettePosition, ByVal charge As Paletten.Charge, ByVal printEngine As PrintEngineBelegAbf, ByVal command As IGenericCommand)
+		Private Shared Sub PalettePositionChargePrintFillCommand(ByVal palPos As PalettePosition, ByVal charge As belnetor.OfficeLine.Integration.Charge, ByVal printEngine As PrintEngineBelegAbf, ByVal command As IGenericCommand)
 
 			Call command.AppendInParameter("ConnID", GetType(System.Int32), printEngine.ConnectionID)
 			Call command.AppendInParameter("ID", GetType(System.Int16), printEngine.currentTableItemIndex)

@@ -27,7 +27,9 @@ namespace Renlarex.Core.MultiUser
         ExclusiveNoWait = ExclusiveWithoutWait,
         LOCK_MODE_ARCHIVE = Exclusive,
         // the name the batch XML jobs (051) use
-        Standard = Lock
+        Standard = Lock,
+        // the name of the pallet jobs (151, LockSemaphore's default): a lock held until it is released
+        longterm = Lock
     }
 
     public class Semaphore : IDisposable

@@ -32,6 +32,9 @@ namespace Renlarex.Core.Tools
             }
         }
 
+        /// <summary>The Sunday of the week (022).</summary>
+        public DateTime LastDayDate => FirstDayDate.AddDays(6);
+
         public static CalendarWeekDIN1355 FromDate(DateTime date)
         {
             // the week belongs to the year of its Thursday

@@ -11,6 +11,9 @@ namespace Renlarex.OfficeLine.Pps.Ressourcenliste
         /// <summary>The variant to produce <paramref name="menge"/> with: the first released one (Status G or S) of the
         /// article (of its characteristic when <paramref name="mitAuspraegung"/>) whose lot size range (LosVon…LosBis,
         /// 0 = open) holds the quantity; <paramref name="vorgabe"/> when there is none.</summary>
+        public static string VarianteMenge(Mandant man, string artikelnummer, decimal menge) => VarianteMenge(man, artikelnummer, menge, 0, false, string.Empty);
+        public static string VarianteMenge(Mandant man, string artikelnummer, decimal menge, int auspraegungsHandle, bool mitAuspraegung) => VarianteMenge(man, artikelnummer, menge, auspraegungsHandle, mitAuspraegung, string.Empty);
+
         public static string VarianteMenge(Mandant man, string artikelnummer, decimal menge, int auspraegungsHandle, bool mitAuspraegung, string vorgabe)
         {
             var cmd = man.MainDevice.GenericConnection.CreateSqlStringCommand(

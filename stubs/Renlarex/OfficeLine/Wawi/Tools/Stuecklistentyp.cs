@@ -67,6 +67,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Baugruppe = Stueckliste,
         Einsatzfallmontage = Stueckliste,
         // name of the MDE sales converter (015): the production bill of materials
-        Fertigungsstuecklist = Stueckliste
+        Fertigungsstuecklist = Stueckliste,
+        // names of the rough production plan (022): the production bill of materials, the production control list
+        ProduktionsStueckliste = Stueckliste,
+        Produktionsstückliste = Stueckliste,
+        Produktionssteuerliste = PpsStueckliste
     }
 }

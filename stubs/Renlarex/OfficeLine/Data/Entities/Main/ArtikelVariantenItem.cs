@@ -14,5 +14,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public short HatZubehoerValue => HatZubehoer ?? 0;
         public string EANNummer { get; set; }
         public string EANNummerValue => EANNummer ?? string.Empty;
+        /// <summary>The weight of one stock unit (ELBELORArtikelVarianten.GewichtLME), 0 when not set.</summary>
+        public decimal? GewichtLME { get; set; }
+        public decimal GewichtLMEValue => GewichtLME ?? 0;
     }
 }
