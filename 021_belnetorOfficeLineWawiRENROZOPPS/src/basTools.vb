@@ -1,7 +1,7 @@
 Imports Renlarex.Core
 Imports Renlarex.OfficeLine
 
-Module basTools
+Public Module basTools
     ''' <summary>
     '''     Dispose Semaphore
     ''' </summary>
@@ -10,4 +10,18 @@ Module basTools
         If sema Is Nothing Then Return
         sema.Dispose()
     End Sub
+
+    ''' <summary>
+    '''     The error logging 021's callers reach as LogError: that of 011's Integration.Tools
+    ''' </summary>
+    Public Sub LogError(ByVal ex As System.Exception, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo)
+        belnetor.OfficeLine.Integration.Tools.LogError(ex, errors)
+    End Sub
+
+    ''' <summary>
+    '''     A number of pallets as the rough plan (022) keeps it: two decimals
+    ''' </summary>
+    Public Function FormatAnzahlPaletten(ByVal anzahl As Decimal) As Decimal
+        Return Math.Round(anzahl, 2, MidpointRounding.AwayFromZero)
+    End Function
 End Module

@@ -12,6 +12,8 @@ namespace belnetor.RENROZO.Paletten
         // name of 078
         Allgemein = Ladungstraeger,
         // name of 097: the layer sheets between the layers of a pallet
-        Lagenlader = Lagentrenner
+        Lagenlader = Lagentrenner,
+        // name of 020 (weights of a document's pallets)
+        Palette = Ladungstraeger
     }
 }

@@ -8,6 +8,8 @@ namespace Renlarex.OfficeLine.Engine
         // the RENROZO batches (086) ask for the text in the user's language
         LanguageDependent = 2,
         // the variant text with the article's matchcode (097)
-        wartMitMatchcode = 3
+        wartMitMatchcode = 3,
+        // name of 021 (the matchcode of a feedback article): the variant's short description
+        Description = Kurztext
     }
 }

@@ -50,6 +50,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public short BelegartwechselMode { get; set; }
         /// <summary>The save state the document had when the entry opened it: new, or saved before (set by Load).</summary>
         public BelegSpeicherstatus SpeicherstatusOld { get; set; }
+        /// <summary>The document is being taken over from its reference document (a transformation), set by the engine.</summary>
+        public bool IstBeleguebernahme { get; set; }
     }
 
     /// <summary>A process (Vorgang) the document belongs to.</summary>

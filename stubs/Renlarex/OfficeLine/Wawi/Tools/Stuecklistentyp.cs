@@ -70,6 +70,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         Fertigungsstuecklist = Stueckliste,
         // name of the reservation release (017): a customer's bill with nested component lines, searched like 037's
         // Eigenstueckliste
-        KundenKD = Stueckliste
+        KundenKD = Stueckliste,
+        // names of the rough production plan (022): the production bill of materials, the production control list
+        ProduktionsStueckliste = Stueckliste,
+        Produktionsstückliste = Stueckliste,
+        Produktionssteuerliste = PpsStueckliste
     }
 }
