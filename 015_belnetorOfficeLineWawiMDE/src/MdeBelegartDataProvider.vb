@@ -4,8 +4,7 @@ Imports Renlarex.OfficeLine.Data
 Public Class MdeBelegartDataProvider
 
     Public Shared Function getMdeBelegartRecordset(ByVal man As Renlarex.OfficeLine.Engine.Mandant) As IGenericRecordset
-        Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT * FROM abaMdeBelegarten WHERE Mandant = @Mandant ORDER BY Kennzeichen")
-        cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
+        Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT * FROM abaMdeBelegarten ORDER BY Kennzeichen")
         Return man.MainDevice.GenericConnection.OpenRecordset(cmd.DynamicSql, True)
     End Function
 

@@ -435,7 +435,8 @@ namespace RenlarexHost
                 else if (calls.Last().Key == null) calls[calls.Count - 1] = new KeyValuePair<string, List<string>>(v, calls.Last().Value);
                 else calls.Last().Value.Add(v);
             var ctor = type.GetConstructor(new[] { typeof(Mandant) });
-            var obj = ctor != null ? ctor.Invoke(new object[] { man }) : Activator.CreateInstance(type);
+            // an instance method of the company (Mandant.ExecuteGARRITIX …) runs on the open company
+            var obj = type == typeof(Mandant) ? man : ctor != null ? ctor.Invoke(new object[] { man }) : Activator.CreateInstance(type);
             var init = type.GetMethod("Init", new[] { typeof(Mandant) });
             if (init != null && ctor == null) init.Invoke(obj, new object[] { man });
             foreach (var kv in Pairs(sets.Select(v => v.Substring(1))))
