@@ -120,7 +120,7 @@ Public Class PalInPalBuilder
       MdeProtokoll.AddItem(MdeBeleg, String.Empty, 0, 0, _anzahlbuchungenOK, _anzahlBuchungenFehlerhaft, 0, MdeBeleg.Belegdatum, 0, pruefadresse, Errors.GetDescriptionSummary)
       MdeProtokoll.Save()
 
-      UpdateBelegStatus(success)
+      UpdateBelegStatus(success, 0, "")
 
       ' The target document is updated only after a committed run.
       If success Then
@@ -151,7 +151,7 @@ Public Class PalInPalBuilder
                 palCol.Add(rp.Palette)
               End If
             Next
-            UpdatePosReferenzStatus(True, posRef)
+            UpdatePosReferenzStatus(True, posRef, 0, "", 0)
           Next
         Case MdeEnum.aoMdePositionsTypen.MDE_REF_PAL_IN_PAL
           ' The father is the first pallet of the first reference. Without one, a new pallet is
@@ -219,7 +219,7 @@ Public Class PalInPalBuilder
         Next
         ' One booking is counted per reference, not per pallet.
         _anzahlbuchungenOK += 1
-        UpdatePosReferenzStatus(True, posRef)
+        UpdatePosReferenzStatus(True, posRef, 0, "", 0)
       Next
       OnMeterUpdate(New TaskMeterUpdateEventArgs)
     Next
@@ -236,7 +236,7 @@ Public Class PalInPalBuilder
           PalettenManager.RemovePaletteFromVater(item.Palette)
           ' Here a booking is counted, and the status set, once per pallet.
           _anzahlbuchungenOK += 1
-          UpdatePosReferenzStatus(True, posRef)
+          UpdatePosReferenzStatus(True, posRef, 0, "", 0)
         Next
       Next
       OnMeterUpdate(New TaskMeterUpdateEventArgs)
@@ -258,7 +258,7 @@ Public Class PalInPalBuilder
             PalettenManager.RemovePaletteFromVater(childPal)
           Next
           _anzahlbuchungenOK += 1
-          UpdatePosReferenzStatus(True, posRef)
+          UpdatePosReferenzStatus(True, posRef, 0, "", 0)
         Next
       Next
       OnMeterUpdate(New TaskMeterUpdateEventArgs)

@@ -74,7 +74,7 @@ Public Class PalNachDruck
       MdeProtokoll.AddItem(MdeBeleg, String.Empty, 0, 0, 0, 0, 0, MdeBeleg.Belegdatum, 0, CStr(0), Errors.GetDescriptionSummary)
       MdeProtokoll.Save()
 
-      UpdateBelegStatus(success)
+      UpdateBelegStatus(success, 0, "")
 
       SaveBelegStatus()
       OnMeterRemove(New EventArgs)
