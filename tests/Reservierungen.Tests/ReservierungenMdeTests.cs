@@ -20,7 +20,16 @@ namespace Reservierungen.Tests
             var file = Path.Combine(Path.GetTempPath(), "resmde-template-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             HostSession.Seed(file, new[] { "telrirel-seed.sql", "res-gx-seed.sql", "res-mde-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
-            GarritixDefinitionManager.Register(new belnetor.OfficeLine.Wawi.Reservierungen.Mde.GarritixHandler());
+            return file;
+        });
+
+        // production order 1001 (vpps10) whose material line 2001 (M-200) reserves 20 of batch CH-1; the batch has no
+        // record of its own
+        private static readonly Lazy<string> PpsTemplate = new Lazy<string>(() =>
+        {
+            var file = Path.Combine(Path.GetTempPath(), "resmdepps-template-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
+            HostSession.Seed(file, new[] { "vpps10.sql", "res-fa-seed.sql", "res-mde-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
             return file;
         });
 
@@ -50,8 +59,16 @@ namespace Reservierungen.Tests
             return mdeBeleg;
         }
 
+        // 017's handler alone, as the host loads it (the runner's other runs in this process load their own)
+        private static void LoadHandler()
+        {
+            GarritixDefinitionManager.Clear();
+            GarritixDefinitionManager.Register(new belnetor.OfficeLine.Wawi.Reservierungen.Mde.GarritixHandler());
+        }
+
         private static bool Release(Mandant man, MdeBeleg mdeBeleg, out GarritixContextMdeBelegConverterAbf ctx)
         {
+            LoadHandler();
             ctx = new GarritixContextMdeBelegConverterAbf((MdeBelegConverterBase)null, mdeBeleg, null, false, new ApplicationStateInfo());
             return man.ExecuteGARRITIX(MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.GarritixLiefConvABF), ctx);
         }
@@ -88,6 +105,34 @@ namespace Reservierungen.Tests
                 Assert.True(ctx.Cancel);
                 Assert.Empty(mdeBeleg.MdePositionen.Cast<MdeBelegPosition>());
                 Assert.Contains("Keine freizugebenden Positionen", mdeBeleg.Errors.GetDescriptionSummary());
+            }
+        }
+
+        // PPS release: a reserved batch that has no batch record of its own (only "EK:"/"PPS:" batches may lack one) is
+        // an error on the document, and the release is cancelled before the lines are split.
+        [Fact]
+        public void PpsRelease_ReservedBatchWithoutRecordCancels()
+        {
+            var file = Path.Combine(Path.GetTempPath(), "resmdepps-" + Guid.NewGuid().ToString("N") + ".db");
+            File.Copy(PpsTemplate.Value, file);
+            using (var man = HostSession.Open(file))
+            {
+                var mdeBeleg = new MdeBeleg();
+                mdeBeleg.Initialize(man, 2026, "WAR");
+                mdeBeleg.ReferenzTyp = "PPS";
+                var pos = mdeBeleg.addPosition();
+                pos.Artikelnummer = "M-200";
+                pos.MengeBasis = 20m;
+                var posRef = pos.addMdePositionReferenz();
+                posRef.ReferenzBelId = 1001;
+                posRef.ReferenzBelPosId = 2001;
+                posRef.MengeBasis = 20m;
+                LoadHandler();
+                var ctx = new GarritixContextMdeBelegConverterPps(null, mdeBeleg, null, false, new ApplicationStateInfo());
+                Assert.False(man.ExecuteGARRITIX(MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.GarritixLiefConvPPS), ctx));
+                Assert.True(ctx.Cancel);
+                Assert.Equal("CH-1", posRef.MdePosRefChargen[0].Charge);
+                Assert.Contains("Die Charge M-200::0::CH-1 ist nicht vorhanden.", mdeBeleg.Errors.GetDescriptionSummary());
             }
         }
     }
