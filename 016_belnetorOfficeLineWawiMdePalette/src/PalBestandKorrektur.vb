@@ -242,7 +242,7 @@ Public Class PalBestandKorrektur
             Throw New OfficeLineException(String.Format("{0} : Mischpaletten sind nicht zulässig!", palette.ToString))
         End If
 
-        Dim palPosition As PalettePosition = palette.Positionen(0)
+        Dim palPosition As PalettePosition = CType(palette.Positionen(0), PalettePosition)
 
         ' A pallet that is in stock first has its full current content withdrawn from its own
         ' storage place. The target place is 0.
@@ -256,7 +256,7 @@ Public Class PalBestandKorrektur
             ' The stock direction is switched to Abgang just for this AddPalette call, and
             ' below to Zugang for the receipt.
             _palManager.BehaviorConfig.LagerWirkung = PalettenEnum.PalLagerWirkung.Abgang
-            _palManager.AddPalette(palette.Positionen(0), palPosition.ToLagerPosition, Nothing, Nothing, lagerBewegung, 0)
+            _palManager.AddPalette(CType(palette.Positionen(0), PalettePosition), palPosition.ToLagerPosition, Nothing, Nothing, lagerBewegung, 0)
 
             _lagerbuchungen.Add(lagerBewegung)
         End If
@@ -271,7 +271,7 @@ Public Class PalBestandKorrektur
                                                                                           "", 0, mdePosPal.Parent.Parent.LagerplatzID)
 
             _palManager.BehaviorConfig.LagerWirkung = PalettenEnum.PalLagerWirkung.Zugang
-            _palManager.AddPalette(palette.Positionen(0), mdePosPal.Parent.ToLagerPos, Nothing, Nothing, lagerBewegung, lagerBewegung.ZielLagerPlatz.PlatzHandle)
+            _palManager.AddPalette(CType(palette.Positionen(0), PalettePosition), mdePosPal.Parent.ToLagerPos, Nothing, Nothing, lagerBewegung, lagerBewegung.ZielLagerPlatz.PlatzHandle)
 
             _lagerbuchungen.Add(lagerBewegung)
         End If

@@ -188,10 +188,10 @@ Public Class PalInPalOnlineKomm
 
             ' The source fields are set only once, so a pallet that is moved again keeps its
             ' first origin.
-            If String.IsNullOrEmpty(mdePosRefPal.PalettePosition.SourceNVE) Then
-                mdePosRefPal.PalettePosition.SourceNVE = mdePosRefPal.PalettePosition.Versandeinheit
-                mdePosRefPal.PalettePosition.SourceBelegJahr = mdePosRefPal.PalettePosition.Belegjahr
-                mdePosRefPal.PalettePosition.SourceStID = mdePosRefPal.PalettePosition.StID
+            If String.IsNullOrEmpty(CType(mdePosRefPal.PalettePosition, RVB.Paletten.PalettePosition).SourceNVE) Then
+                CType(mdePosRefPal.PalettePosition, RVB.Paletten.PalettePosition).SourceNVE = mdePosRefPal.PalettePosition.Versandeinheit
+                CType(mdePosRefPal.PalettePosition, RVB.Paletten.PalettePosition).SourceBelegJahr = mdePosRefPal.PalettePosition.Belegjahr
+                CType(mdePosRefPal.PalettePosition, RVB.Paletten.PalettePosition).SourceStID = mdePosRefPal.PalettePosition.StID
             End If
 
             'Umbuchen

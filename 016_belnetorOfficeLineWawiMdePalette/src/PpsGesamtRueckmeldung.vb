@@ -145,7 +145,7 @@ Public Class PpsGesamtRueckmeldung
 
             SaveBelegStatus()
 
-            OnMeterRemove(New EventArgs())
+            OnMeterRemove(New System.EventArgs())
         End Try
 
     End Sub

@@ -33,5 +33,8 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public System.DateTime? GeaendertAm { get; set; }
         public System.DateTime IstEinlastungTerminValue => IstEinlastungTermin ?? System.DateTime.MinValue;
         public System.DateTime GeaendertAmValue => GeaendertAm ?? System.DateTime.MinValue;
+        // the order's storage place (016 takes it as the place of a feedback line)
+        public int? PlatzID { get; set; }
+        public int PlatzIDValue => PlatzID.GetValueOrDefault();
     }
 }
