@@ -156,7 +156,7 @@ Public Class GARRITIXHandler
 
 
                 Case 140
-                    Dim ctx = CType(context, Renlarex.OfficeLine.Wawi.LagerEngine.GarritixContextBeforeInventurUebernahme)
+                    Dim ctx = CType(context, Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme)
                     Try
                         MdeBuildInventur.ProcessSerienNrEntnahme(ctx.Mandant, ctx.ZaehlisteId)
 
@@ -202,7 +202,7 @@ Public Class GarritixProxyHandler
     Friend Shared Function BelegProxyAfterLoad(context As IGarritixContext) As Boolean
 
         Try
-            Dim ctx = CType(context, Renlarex.OfficeLine.Wawi.ValidationEngine.GarritixContextBelegProxyAfterLoad)
+            Dim ctx = CType(context, Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyAfterLoad)
             Dim beleg = ctx.Beleg
 
             ' A document without a handle cannot have releases yet.
@@ -253,7 +253,7 @@ Public Class GarritixProxyHandler
 
     Friend Shared Function BelegProxyAfterDelete(context As IGarritixContext) As Boolean
         Try
-            Dim ctx = CType(context, Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyAfterDelete)
+            Dim ctx = CType(context, Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegProxyAfterDelete)
             Dim mde = New MdeBuildFreigabe(ctx.Mandant)
             mde.FreigabeDelete(ctx.Beleg)
 

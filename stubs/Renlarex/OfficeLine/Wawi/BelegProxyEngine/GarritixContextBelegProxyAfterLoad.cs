@@ -14,5 +14,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegProxyEngine
         }
 
         public Beleg Beleg { get; }
+        /// <summary>Whether the loaded document may be edited; a handler sets false to open it read-only (156).</summary>
+        public bool IstBearbeitbar { get; set; } = true;
     }
 }
