@@ -72,7 +72,7 @@ Public Class GARRITIXHandler
 
 
                 Case 116
-                    Dim ctx = CType(context, Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextParameterBag)
+                    Dim ctx = CType(context, Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag)
 
                     Dim fa = CType(ctx.Bag.ObjectValues("FABeleg"), Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg)
                     If fa.BelegHandle = 0 Then
