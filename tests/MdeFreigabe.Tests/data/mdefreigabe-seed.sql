@@ -4,7 +4,8 @@
 -- Runs on every start of the runner: each block first removes its rows.
 DELETE FROM abaMdeBelegarten WHERE Kennzeichen IN ('LS', 'KOS')
 GO
-INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen) VALUES ('LS', 'Lieferschein', -1, 0, -1, 1, 'VL')
+-- LS is posted by the processing task (TASK-11) with 074's document builder
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, IstAutoVerarbeiten, Command) VALUES ('LS', 'Lieferschein', -1, 0, -1, 1, 'VL', -1, 'Version:=Sage100;type:=belnetor.Sage100.Wawi.Mde, belnetor.Sage100.Wawi.Mde.Builders.MdeBuildAbf')
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen) VALUES ('KOS', 'Kommissionierung Soll', -1, -1, -1, 2, 'VA')
 GO
@@ -31,6 +32,9 @@ GO
 INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Referenznummer, ReferenzBelID, Belegjahr)
 VALUES ('MDE01', 1, 3, 2602010001, 'LS', 'Lieferschein', 'VL', 'D10001', '2026-02-01', 'sa', 0, 0, 0, -1, 0, '5003', 5003, 2026)
 GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, Status)
+VALUES (1, 'MDE01', 3, 2602010001, 1, 1, 'A-100', 'Schraube M6', 3, 'Stk', 3, 0, 0)
+GO
 -- sales order 6001 (document type VA) due today, to be released as a picking target document
 DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VA'
 GO
@@ -40,4 +44,10 @@ DROP VIEW IF EXISTS abavwMdeFreigabeTest
 GO
 CREATE VIEW abavwMdeFreigabeTest AS
 SELECT 1 AS Mandant, 'B1' AS BatchID, 6001 AS BelId, 1 AS BelPosId, 'VA' AS Belegkennzeichen, 'KOS' AS MdeBelegkennzeichen, 'sa' AS MdeUserDestination, '2026-12-18' AS Liefertermin, 4 AS MengeBasis
+GO
+-- production order 7001 due today, to be released as a production target document
+DROP VIEW IF EXISTS abavwMdeFreigabePpsTest
+GO
+CREATE VIEW abavwMdeFreigabePpsTest AS
+SELECT 1 AS Mandant, 'B2' AS BatchID, 7001 AS BelId, 1 AS BelPosId, 'PPS' AS MdeBelegkennzeichen, 'sa' AS MdeUserDestination, '2026-12-18' AS Sollstarttermin
 GO
