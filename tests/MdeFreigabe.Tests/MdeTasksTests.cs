@@ -73,5 +73,20 @@ namespace MdeFreigabe.Tests
                 Assert.Contains("Für mobile Datenerfassung (46) ist keine", job.Errors.GetDescriptionSummary());
             }
         }
+
+        [Fact]
+        public void VerarbeitungMdeBelege_posts_the_pending_document_with_its_builder_and_stores_the_refusal_on_it()
+        {
+            using (var man = Open())
+            {
+                Run(man, "VerarbeitungMdeBelege", "");
+
+                var conn = man.MainDevice.ConnectionAdoNet.RealConnection;
+                var doc = conn.QuerySingle("SELECT IstVerarbeitet, Status, MdeFehler FROM abaMdeBelege WHERE MdeBelID = 2602010001");
+                Assert.Equal(0L, (long)doc.IstVerarbeitet);
+                Assert.Equal(1L, (long)doc.Status);
+                Assert.StartsWith("Für mobile Datenerfassung (46) ist keine Lizenz vorhanden.", (string)doc.MdeFehler);
+            }
+        }
     }
 }

@@ -50,6 +50,9 @@ namespace belnetor.Shared.Tools
         {
             var type = Type.GetType(typeName, false);
             if (type != null) return type;
+            // the factories (076, 163) name the assembly first: "assembly,type"
+            var parts = typeName.Split(',');
+            if (parts.Length == 2 && (type = Type.GetType(parts[1].Trim() + ", " + parts[0].Trim(), false)) != null) return type;
             var name = typeName.Split(',')[0].Trim();
             return AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(name, false)).FirstOrDefault(t => t != null);
         }

@@ -36,9 +36,11 @@ INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, Mde
 VALUES (1, 'MDE01', 3, 2602010001, 1, 1, 'A-100', 'Schraube M6', 3, 'Stk', 3, 0, 0)
 GO
 -- sales order 6001 (document type VA) due today, to be released as a picking target document
-DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VA'
+DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen IN ('VA', 'VL')
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen) VALUES ('VA')
+GO
+INSERT INTO ELBELORVKBelegarten (Kennzeichen) VALUES ('VL')
 GO
 DROP VIEW IF EXISTS abavwMdeFreigabeTest
 GO
