@@ -53,3 +53,19 @@ GO
 CREATE VIEW abavwMdeFreigabePpsTest AS
 SELECT 1 AS Mandant, 'B2' AS BatchID, 7001 AS BelId, 1 AS BelPosId, 'PPS' AS MdeBelegkennzeichen, 'sa' AS MdeUserDestination, '2026-12-18' AS Sollstarttermin
 GO
+-- two production time feedbacks of device MDE01 booked into the ERP (FARueckMeldungID): one ended on 2026-03-01
+-- (older than 90 days), one on 2026-12-15
+DELETE FROM abaMdeRueckMeldungen WHERE MachineID = 'MDE01'
+GO
+DELETE FROM abaMdeHistorieRueckmeldungen WHERE MachineID = 'MDE01'
+GO
+INSERT INTO abaMdeRueckMeldungen (Mandant, MdeRueckMeldungID, ReferenzBelID, ReferenzBelPosID, MachineID, Typ, Mitarbeiternummer, DatumZeitStart, DatumZeitEnde, Menge, MengeGut, IstEnde, FARueckMeldungID, Status)
+VALUES (1, 2603010001, 7001, 1, 'MDE01', 0, '100', '2026-03-01 08:00:00', '2026-03-01 10:00:00', 5, 5, -1, 900, 0)
+GO
+INSERT INTO abaMdeRueckMeldungen (Mandant, MdeRueckMeldungID, ReferenzBelID, ReferenzBelPosID, MachineID, Typ, Mitarbeiternummer, DatumZeitStart, DatumZeitEnde, Menge, MengeGut, IstEnde, FARueckMeldungID, Status)
+VALUES (1, 2612150001, 7001, 1, 'MDE01', 0, '100', '2026-12-15 08:00:00', '2026-12-15 09:00:00', 2, 2, 0, 901, 0)
+GO
+-- a finished time feedback not yet booked into the ERP (TASK-12)
+INSERT INTO abaMdeRueckMeldungen (Mandant, MdeRueckMeldungID, ReferenzBelID, ReferenzBelPosID, MachineID, Typ, Mitarbeiternummer, DatumZeitStart, DatumZeitEnde, Menge, MengeGut, IstEnde, Status)
+VALUES (1, 2612180001, 7001, 1, 'MDE01', 1, '100', '2026-12-18 07:00:00', '2026-12-18 08:00:00', 3, 3, -1, 0)
+GO
