@@ -88,5 +88,18 @@ namespace MdeFreigabe.Tests
                 Assert.StartsWith("Für mobile Datenerfassung (46) ist keine Lizenz vorhanden.", (string)doc.MdeFehler);
             }
         }
+
+        [Fact]
+        public void MdeZeitenHistorie_moves_booked_feedbacks_older_than_the_days()
+        {
+            using (var man = Open())
+            {
+                Run(man, "MdeZeitenHistorie", "Days:=90");
+
+                var conn = man.MainDevice.ConnectionAdoNet.RealConnection;
+                Assert.Equal(new[] { 2612150001L, 2612180001L }, conn.Query<long>("SELECT MdeRueckMeldungID FROM abaMdeRueckMeldungen WHERE MachineID = 'MDE01' ORDER BY MdeRueckMeldungID"));
+                Assert.Equal(new[] { 2603010001L }, conn.Query<long>("SELECT MdeRueckMeldungID FROM abaMdeHistorieRueckmeldungen WHERE MachineID = 'MDE01'"));
+            }
+        }
     }
 }
