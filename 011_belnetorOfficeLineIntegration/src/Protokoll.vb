@@ -424,4 +424,15 @@ Public Enum OnlineKommissionierungModus
     KommissionierungInklVolleVE = 2
     ' name of 015
     Keine = None
+    ' names of 016 (MDE pallets): not configured/off, picking on, and packing (picking including full VE)
+    Undefiniert = None
+    Nein = None
+    NichtOnline = None
+    Keiner = None
+    OK_inaktiv = None
+    KeineOnlineKommissionierung = None
+    Ja = ReineKommissionierung
+    Online = ReineKommissionierung
+    OK_Aktiv = ReineKommissionierung
+    Einpacken = KommissionierungInklVolleVE
 End Enum

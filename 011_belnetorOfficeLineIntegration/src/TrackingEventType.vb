@@ -61,4 +61,7 @@ Public Enum TrackingEventType As Int16
     Intermandanten = CreateIntermandanten
     PalletteErstellt = Create
     PalletteAufgeloest = VerbundLoeschen
+    ' names of 016 (MDE pallets): the pallets scanned into stock, the MDE document
+    Palletted = Create
+    MdeBeleg = Mde
 End Enum

@@ -89,6 +89,8 @@ Public Class abaEnum
         abaFREIGABE_STATUS_UNBEPROBT = UNBEPROBT
         abaFREIGABE_STATUS_FREIGEGEBEN = FREIGEGEBEN
         abaFREIGABE_STATUS_SONDERFREIGABE = SONDERFREIGABE
+        ''' <summary>Name of the MDE pallets (016).</summary>
+        frei = FREIGEGEBEN
     End Enum
 
     ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name,

@@ -459,6 +459,9 @@ Public Class MdeEnum
 		MDE_SAVE_MODE_HISTORY 'FMOL-3706
 		' name of the document import (121)
 		NORMAL = MDE_SAVE_MODE_STANDARD
+		' names of the MDE pallets (016)
+		SM_OFFICE = MDE_SAVE_MODE_STANDARD
+		Header_and_Positions = MDE_SAVE_MODE_STANDARD
 	End Enum
 
 #End Region
@@ -656,6 +659,12 @@ Public Class MdeEnum
 		MDE_MODE_PAL_IN_PAL_ERZEUGEN = 1
 		MDE_MODE_PAL_IN_PAL_FORTSETZEN = 2
 		MDE_MODE_PAL_IN_PAL_AUFLOESEN = 3
+		' names of the MDE pallets (016)
+		PAL_IN_PAL_PALETTEN_NEU_ERZEUGEN = MDE_MODE_PAL_IN_PAL_ERZEUGEN
+		PAL_IN_PAL_PALETTE_VON_PALETTE_ENTFERNEN_VATER = MDE_MODE_PAL_IN_PAL_ENTFERNEN_VATER
+		PAL_IN_PAL_PALETTE_VON_PALETTE_ENTFERNEN_KINDER = MDE_MODE_PAL_IN_PAL_ENTFERNEN_KINDER
+		PAL_IN_PAL_PALETTEN_FORTSETZEN = MDE_MODE_PAL_IN_PAL_FORTSETZEN
+		PAL_IN_PAL_PALETTE_ENTNEHMEN = MDE_MODE_PAL_IN_PAL_AUFLOESEN
 	End Enum
 #End Region
 
@@ -1000,6 +1009,35 @@ Public Class MdeEnum
 		' names of the reservation release (017): the goods lines whose references it reads
 		Position = MdePositionsTypArtikel
 		Positionsdaten = MdePositionsTypArtikel
+		' names of the MDE pallets (016): goods lines, text lines, pallet (handling unit) lines, picking start/end
+		Artikelposition = MdePositionsTypArtikel
+		aoMdePosTypArtikel = MdePositionsTypArtikel
+		MdePosTypArtikel = MdePositionsTypArtikel
+		ACP_POSITIONSTYPE_ARTIKEL = MdePositionsTypArtikel
+		ArtikelDicht = MdePositionsTypArtikel
+		aoMdePositionsTypen = MdePositionsTypArtikel
+		Lagerbuchung = MdePositionsTypArtikel
+		KunText = MdePositionsTypText
+		Comment = MdePositionsTypText
+		aoMdePositionsTypenINFO = MdePositionsTypText
+		Handlingseinheit = MdePositionsTypPalette
+		MDE_REF_PAL = MdePositionsTypPalette
+		POS_PALETTE = MdePositionsTypPalette
+		POS_HEAD = MdePositionsTypKommissionierungStart
+		POS_VEP_END = MdePositionsTypKommissionierungEnde
+		' types of their own of 016 (its switches list them beside the ones above)
+		MDE_REF_PAL_IN_PAL = 1003
+		POS_VEP_ERROR = 1004
+		LagerUmlag = 1005
+		KunObjekt = 1006
+		KunKommi = 1007
+		VonLagerplatz = 1008
+		ZielLagerplatzRf = 1009
+		zwischenadresse = 1010
+		aoMdePositionsTypen_Teilmenge = 1011
+		MdePosTypErrorInvalidWorkflowStatus = 1012
+		MdePosTypErrorArtikelGeloescht = 1013
+		MdePosEtikett = 1014
 	End Enum
 #End Region
 

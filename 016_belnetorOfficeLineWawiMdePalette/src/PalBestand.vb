@@ -11,6 +11,7 @@ Imports Renlarex.OfficeLine.Shared
 Imports belnetor.OfficeLine.Integration
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports Tools = Renlarex.Core.Tools
 
 ''' <summary>
 ''' Applies scanned pallet counts from relocation positions to the pallets. With a Wirkung of

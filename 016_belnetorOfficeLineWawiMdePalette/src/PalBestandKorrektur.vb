@@ -13,6 +13,8 @@ Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Imports Renlarex.OfficeLine.Wawi.Basic
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports BasicFunctions = belnetor.OfficeLine.Integration.BasicFunctions
+Imports Tools = Renlarex.Core.Tools
 
 ''' <summary>
 ''' Corrects pallet stock. It books a withdrawal of the current pallet content and a receipt of

@@ -1,4 +1,5 @@
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports BasicFunctions = belnetor.OfficeLine.Integration.BasicFunctions
 Imports belnetor.OfficeLine.Wawi.MDE
 Imports Renlarex.OfficeLine.Data
 Imports Renlarex.OfficeLine.Wawi.LagerEngine

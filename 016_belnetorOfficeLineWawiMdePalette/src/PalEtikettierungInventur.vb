@@ -6,9 +6,11 @@ Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Shared
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.MDE
+Imports belnetor.OfficeLine.Wawi.MDE.MdeEnum
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Imports belnetor.OfficeLine.Wawi.RENROZO.Basic
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports BasicFunctions = belnetor.OfficeLine.Integration.BasicFunctions
 
 ''' <summary>
 ''' Splits the captured quantities into pallets, optionally builds a follow-up document with one

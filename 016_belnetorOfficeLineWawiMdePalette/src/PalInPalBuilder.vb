@@ -4,6 +4,7 @@ Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Data
 Imports Renlarex.OfficeLine.Shared
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports BasicFunctions = belnetor.OfficeLine.Integration.BasicFunctions
 Imports belnetor.OfficeLine.Integration
 Imports belnetor.OfficeLine.Integration.Pps
 Imports Renlarex.Core

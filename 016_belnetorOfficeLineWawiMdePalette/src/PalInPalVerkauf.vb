@@ -2,6 +2,7 @@ Imports belnetor.OfficeLine.Integration
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.MDE
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports BasicFunctions = belnetor.OfficeLine.Integration.BasicFunctions
 Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Shared
 Imports Renlarex.OfficeLine.Wawi.LagerEngine

@@ -4,6 +4,7 @@ Imports belnetor.OfficeLine.Integration
 
 Imports Renlarex.Core.Collections
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
+Imports BasicFunctions = belnetor.OfficeLine.Integration.BasicFunctions
 
 ''' <summary>
 ''' Books one production feedback per scanned article reference of an MDE document and,

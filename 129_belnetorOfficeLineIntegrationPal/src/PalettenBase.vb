@@ -180,6 +180,13 @@ Public Class PalettenEnum
         ' names of 097: the pallets have no stock effect
         IgnorePalletten = Keine
         Bestandsfortschreibungsfrei = Keine
+        ' names of 016 (MDE pallets): booking in / taking out; consumed and BistLif (pallets out of stock) take out
+        Einlagern = Zugang
+        Auslagern = Abgang
+        aoPalErhoeheBestand = Zugang
+        aoPalVerringerBestand = Abgang
+        Verbraucht = Abgang
+        BistLif = Abgang
     End Enum
 
     ''' <summary>Whether a booking checks that the pallet is in stock (abaPalBehaviour.PruefPalInBest; values as 026's PalettenBestandCheck).</summary>
@@ -239,6 +246,8 @@ Public Class PalettenEnum
         Automatik = Auto
         Manuell_Lieferant = Lieferant
         Manuell_Rueckmeldung = Ruecklieferung
+        ' name of 016 (MDE pallets): the customer's carriers, recorded outgoing by the MDE
+        LT_Verursacher_KD_UaP = MdeAb
     End Enum
 
 End Class
