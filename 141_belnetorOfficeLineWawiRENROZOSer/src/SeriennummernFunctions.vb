@@ -195,10 +195,10 @@ Public Class SeriennummernFunctions
 			Else
 				seriennummernItem.Seriennummer = lCurrentSeriennummer
 			End If
-			' Reloading replaces only the local reference. The caller's item keeps the
+			' The stored record is reloaded only for the check. The caller's item keeps the
 			' Seriennummer assigned above. True means the stored record exists.
-			seriennummernItem = DirectCast(SeriennummernItemDataProvider.GetItem(man, seriennummernItem.Artikelnummer, seriennummernItem.AuspraegungID, seriennummernItem.Seriennummer, True), SeriennummernItem)
-			Return seriennummernItem IsNot Nothing AndAlso Not IsNullOrEmpty(seriennummernItem.Seriennummer)
+			Dim gespeichertesItem = SeriennummernItemDataProvider.GetItem(man, seriennummernItem.Artikelnummer, seriennummernItem.AuspraegungID, seriennummernItem.Seriennummer, True)
+			Return gespeichertesItem IsNot Nothing AndAlso Not IsNullOrEmpty(gespeichertesItem.Seriennummer)
 		Catch ex As Exception
 			If lThrowException Then
 				Throw

@@ -331,7 +331,7 @@ Namespace DataAccess
         grobPlanApFa.IstGesperrt = True
       End If
 
-      Dim context = New GarritixContextGrobplanApArtikelIntervallFa(grobPlanApFa, fabelid, nochNichtInPPSEingefuegt:=False)
+      Dim context = New GarritixContextGrobplanApArtikelIntervallFa(grobPlanApFa, fabelid, supportsCancel:=False, supportsIstGesperrt:=True)
       man.ExecuteGARRITIX(GrobplanGarritixHelper.GetDefinitionListname(GrobplanEnum.abaGarritixListId.BelnetorPpsGrobplanApArtikelIntervallAddFertigungsauftrag), context)
       If context.SupportsIstGesperrt AndAlso context.IstGesperrtWertNeu.HasValue Then
         If grobPlanApFa.IstGesperrt <> context.IstGesperrtWertNeu.Value Then
