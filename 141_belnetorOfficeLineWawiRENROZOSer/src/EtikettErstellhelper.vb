@@ -7,6 +7,7 @@ Imports Renlarex.OfficeLine.Pps.Fertigungsauftrag
 Imports Renlarex.OfficeLine.Pps.RueckmeldungEngine
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
 Imports Renlarex.OfficeLine.Wawi.Tools
+Imports LagerHelper = Renlarex.OfficeLine.Wawi.Tools.LagerHelper
 Imports belnetor.OfficeLine.Integration
 Imports belnetor.OfficeLine.Integration.Paletten
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten

@@ -81,7 +81,7 @@ Public Class SeriennummernFunctions
 		If newSeriennummer Is Nothing Then
 			Return False
 		Else
-			Return (Belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions.SeriennummerExist(man, newSeriennummer.Artikelnummer, newSeriennummer.AuspraegungID, newSeriennummer.Seriennummer))
+			Return (Belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.SeriennummerExist(man, newSeriennummer.Artikelnummer, newSeriennummer.AuspraegungID, newSeriennummer.Seriennummer))
 		End If
 
 	End Function
@@ -92,7 +92,7 @@ Public Class SeriennummernFunctions
 		If newSeriennummer Is Nothing Then
 			Return False
 		Else
-			Return (Belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions.SeriennummerExist(man, newSeriennummer.Artikelnummer, newSeriennummer.AuspraegungID, newSeriennummer.Seriennummer))
+			Return (Belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.SeriennummerExist(man, newSeriennummer.Artikelnummer, newSeriennummer.AuspraegungID, newSeriennummer.Seriennummer))
 		End If
 
 	End Function
@@ -1423,7 +1423,7 @@ ErrorExit:
 			End If
 
 			If Not cancel Then
-				If Belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions.SeriennummerExist(man, seriennummernItem.Artikelnummer, seriennummernItem.AuspraegungID, seriennummernItem.Seriennummer) Then
+				If Belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.SeriennummerExist(man, seriennummernItem.Artikelnummer, seriennummernItem.AuspraegungID, seriennummernItem.Seriennummer) Then
 					lSeriennummerExist = True
 				End If
 				' An existing number is accepted when the mandant property read here is true
@@ -1717,7 +1717,7 @@ ErrorExit:
 			' If the number already exists, the method calls itself to draw the next counter
 			' value. Each collision adds one call level.
 			If SeriennummernnummerRegel = 1 Or SeriennummernnummerRegel = 2 Then
-				If Belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions.SeriennummerExist(man, artikel, auspraegungId, createSeriennummernnummer) Then
+				If Belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.SeriennummerExist(man, artikel, auspraegungId, createSeriennummernnummer) Then
 					'Rekursionsaufruf
 					done = False
 					isOK = False

@@ -324,7 +324,7 @@ Public Class SeriennummernSql
         ' object, so the caller learns the key that was saved. A later call with the same
         ' object reuses that number instead of drawing again, as long as the drawn number is
         ' positive.
-        If serienNrWareneinsatz.WareneinsatzID <= 0 Then serienNrWareneinsatz.WareneinsatzID = BasicFunctions.GetSeriennummernTan(man, "abaSeriennummernWareneinsatz", 1)
+        If serienNrWareneinsatz.WareneinsatzID <= 0 Then serienNrWareneinsatz.WareneinsatzID = belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.GetSeriennummernTan(man, "abaSeriennummernWareneinsatz", 1)
         command.AppendInParameter("WareneinsatzID", GetType(Integer), serienNrWareneinsatz.WareneinsatzID)
         command.AppendInParameter("Artikelnummer", GetType(System.String), serienNrWareneinsatz.Artikelnummer)
         command.AppendInParameter("AuspraegungID", GetType(Integer), serienNrWareneinsatz.AuspraegungId)
