@@ -64,4 +64,9 @@ Public Enum TrackingEventType As Int16
     ' names of 016 (MDE pallets): the pallets scanned into stock, the MDE document
     Palletted = Create
     MdeBeleg = Mde
+    ' names of the PPS stock update and reservation (021)
+    ComGARRITIXLagerAktualisieren = Produktion
+    ComGARRITIXLagerbuchung = Lager
+    IntraMovement = Lager
+    Reservation = Kommissionierung
 End Enum
