@@ -45,13 +45,14 @@ namespace belnetor.Shared.Tools
             throw new MissingFieldException(obj?.GetType().FullName, fieldName);
         }
 
-        /// <summary>The type named "Namespace.Type, Assembly" (or a type of a loaded assembly).</summary>
+        /// <summary>The type named "Assembly, Namespace.Type" as callers pass it, or "Namespace.Type, Assembly" (or a type of a loaded assembly).</summary>
         public static Type ResolveType(string typeName)
         {
             var type = Type.GetType(typeName, false);
             if (type != null) return type;
-            var name = typeName.Split(',')[0].Trim();
-            return AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(name, false)).FirstOrDefault(t => t != null);
+            var names = typeName.Split(',').Select(n => n.Trim()).ToArray();
+            if (names.Length == 2 && (type = Type.GetType(names[1] + ", " + names[0], false)) != null) return type;
+            return AppDomain.CurrentDomain.GetAssemblies().SelectMany(a => names.Select(n => a.GetType(n, false))).FirstOrDefault(t => t != null);
         }
 
         /// <summary>A new instance of the named type, null when the type is not found.</summary>

@@ -77,9 +77,9 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GarritixHandler
             {
                 string sAssembly = Assembly.GetAssembly(typeof(KonsiGarritixHandlerBelegDelete)).GetName().Name;
                 string sClassName = pBuild.GetType().FullName;
-                string sAssemblyRVB = sAssembly + ".RVB";
+                string sAssemblyRVB = sAssembly + ".RENROZO";
                 // Example: "X.KonsiLager.GarritixHandler.KonsiGarritixHandlerBelegDelete" in assembly "X"
-                // becomes "X.RVB.KonsiLager.GarritixHandler.KonsiGarritixHandlerBelegDeletePaletten". This
+                // becomes "X.RENROZO.KonsiLager.GarritixHandler.KonsiGarritixHandlerBelegDeletePaletten". This
                 // only works when the namespace starts with the assembly name.
                 string sClassNameRVB = sClassName?.Replace(sAssembly, sAssemblyRVB) + "Paletten";
                 if (constuctorPara == null)

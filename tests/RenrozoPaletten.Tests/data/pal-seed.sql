@@ -8,10 +8,6 @@ ALTER TABLE abaLadungstraeger ADD Volumen decimal(21,8) NULL
 GO
 ALTER TABLE abaLadungstraeger ADD Raumgewicht decimal(21,8) NULL
 GO
-ALTER TABLE abaLadungstraeger ADD GewichtsFaktor decimal(21,8) NULL
-GO
-ALTER TABLE abaLadungstraeger ADD WandHoehe decimal(21,8) NULL
-GO
 -- Plant number (GLN) 4012345, SSCC reserve digit 3, pallet id format 8 digits, release status for new pallets: released (3).
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203920, 0, 1, 'Betriebsnummer', '4012345', '*')
 GO
