@@ -45,16 +45,15 @@ namespace belnetor.Shared.Tools
             throw new MissingFieldException(obj?.GetType().FullName, fieldName);
         }
 
-        /// <summary>The type named "Namespace.Type, Assembly" (or a type of a loaded assembly).</summary>
+        /// <summary>The type named "Assembly, Namespace.Type" as callers pass it, or "Namespace.Type, Assembly" (or a type of a loaded assembly).</summary>
         public static Type ResolveType(string typeName)
         {
             var type = Type.GetType(typeName, false);
             if (type != null) return type;
             // the factories (076, 163) name the assembly first: "assembly,type"
-            var parts = typeName.Split(',');
-            if (parts.Length == 2 && (type = Type.GetType(parts[1].Trim() + ", " + parts[0].Trim(), false)) != null) return type;
-            var name = typeName.Split(',')[0].Trim();
-            return AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType(name, false)).FirstOrDefault(t => t != null);
+            var names = typeName.Split(',').Select(n => n.Trim()).ToArray();
+            if (names.Length == 2 && (type = Type.GetType(names[1] + ", " + names[0], false)) != null) return type;
+            return AppDomain.CurrentDomain.GetAssemblies().SelectMany(a => names.Select(n => a.GetType(n, false))).FirstOrDefault(t => t != null);
         }
 
         /// <summary>A new instance of the named type, null when the type is not found.</summary>
