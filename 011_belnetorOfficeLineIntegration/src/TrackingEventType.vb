@@ -61,4 +61,9 @@ Public Enum TrackingEventType As Int16
     Intermandanten = CreateIntermandanten
     PalletteErstellt = Create
     PalletteAufgeloest = VerbundLoeschen
+    ' names of the PPS stock update and reservation (021)
+    ComGARRITIXLagerAktualisieren = Produktion
+    ComGARRITIXLagerbuchung = Lager
+    IntraMovement = Lager
+    Reservation = Kommissionierung
 End Enum
