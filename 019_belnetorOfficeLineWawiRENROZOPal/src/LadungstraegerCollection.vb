@@ -28,4 +28,14 @@ Public Class LadungstraegerCollection
         Return True
     End Function
 
+    ''' <summary>Adds the carrier line lt (020 reads the lines of a document back from its data container).</summary>
+    Public Sub AddLadungstraeger(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal lt As Ladungstraeger)
+        Merge(lt)
+    End Sub
+
+    ''' <summary>Adds the layer separator line lt.</summary>
+    Public Sub AddLagentrenner(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal lt As Ladungstraeger)
+        Merge(lt)
+    End Sub
+
 End Class

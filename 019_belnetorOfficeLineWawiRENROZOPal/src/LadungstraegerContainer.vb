@@ -37,6 +37,9 @@ Public Class LadungstraegerContainer
     Private Const _nls_ErrVerleihJob As Integer = 250200809
     Private Const _nls_ErrVerleihBuchung As Integer = 25020010
 
+    ''' <summary>Security application id the rental jobs of load carriers are opened with (as 095's carrier bookings).</summary>
+    Private Const _securityAppLadungstraeger As Integer = 66
+
 #End Region '/ Private Const
 
 #Region " Public Const "
@@ -457,6 +460,63 @@ Public Class LadungstraegerContainer
         Return bEqual
 
     End Function
+
+    ''' <summary>
+    ''' Books the document's load carriers as movements of one job of the rental engine (135), when its document type
+    ''' has a rental movement type with an effect: the document's earlier job is taken back first, the new job id goes
+    ''' to the document (USER_LadungstraegerJobID, which DeleteVerleihbuchung cancels) and each movement id to its
+    ''' carrier; automatic and delivered carriers count positive, returned ones negative. Errors go to beleg.Errors.
+    ''' </summary>
+    Public Sub ProcessBuchung(ByVal man As Mandant, ByVal beleg As Beleg)
+
+        Dim kennung As Short = CShort(Verleihung.BasicFunctions.BelegartGetVerleihbewegungsArtKennung(man, beleg.Kennzeichen))
+        If kennung = 0 Then Return
+        Dim bewegungsart As Verleihung.Verleihbewegungsart = New Verleihung.Verleihbewegungsarten().VerleihbewegungsArt(man, kennung)
+        If bewegungsart Is Nothing OrElse bewegungsart.Wirkung = 0 Then Return
+
+        Me.DeleteVerleihbuchung(man, beleg)
+
+        Dim vbs As New Verleihung.Verleihbuchungen
+        Dim jobId As Integer = vbs.AbfVerleihbuchungJobInit(man, bewegungsart.Kennung, beleg.Belegdatum, beleg.BelegnummerFormatiert, Nothing,
+                                                            0, _securityAppLadungstraeger, Nothing, beleg.Errors, True)
+        beleg.UserProperty(_field_LADUNGSTRAEGER_JOB_ID) = jobId
+        If jobId = 0 Then Return
+
+        For Each lt As Ladungstraeger In Me.GetLadungstraegerCol(man, PalettenEnum.AbfLadungstraegerVerursacher.Auto)
+            Me.SaveVerleihbuchung(man, beleg, vbs, jobId, bewegungsart.Kennung, lt, 1)
+        Next
+        For Each lt As Ladungstraeger In Me.GetLadungstraegerCol(man, PalettenEnum.AbfLadungstraegerVerursacher.Lief)
+            Me.SaveVerleihbuchung(man, beleg, vbs, jobId, bewegungsart.Kennung, lt, 1)
+        Next
+        For Each lt As Ladungstraeger In Me.GetLadungstraegerCol(man, PalettenEnum.AbfLadungstraegerVerursacher.Rueck)
+            Me.SaveVerleihbuchung(man, beleg, vbs, jobId, bewegungsart.Kennung, lt, -1)
+        Next
+
+    End Sub
+
+    ' One carrier line (with an article and a count) as a movement of the job, recipient the document's account.
+    Private Sub SaveVerleihbuchung(ByVal man As Mandant, ByVal beleg As Beleg, ByVal vbs As Verleihung.Verleihbuchungen, ByVal jobId As Integer,
+                                   ByVal kennung As Short, ByVal lt As Ladungstraeger, ByVal vorzeichen As Integer)
+
+        If String.IsNullOrWhiteSpace(lt.Artikelnummer) OrElse lt.Anzahl <= 0 Then Return
+
+        Dim vb As New Verleihung.Verleihbuchung
+        vb.Job = jobId
+        vb.Kennung = kennung
+        vb.dtBewegungsdatum = beleg.Belegdatum
+        vb.Referenz = beleg.BelegnummerFormatiert
+        vb.Artikelnummer = lt.Artikelnummer
+        vb.Empfaenger = beleg.A0Konto
+        vb.MengeBasis = lt.Anzahl * vorzeichen
+        vb.Online = True
+        vb.CancelOnError = False
+        If Not vbs.AbfVerleihbuchungJobAddItem(man, vb) Then
+            beleg.Errors.AppendError(_errVerleihBuchung, String.Format("Pos.{0} {1}", lt.Kennzeichen, vb.Meldungen))
+            Return
+        End If
+        lt.BuchungID = vb.IDNeu
+
+    End Sub
 
 #End Region '/ Public Methode
 

@@ -70,4 +70,30 @@ Public Class PalettenCollection
         Return result
     End Function
 
+    ''' <summary>Adds a copy of each pallet to target, except those target already holds (020 copies a source
+    ''' document's pallets to the document made from it).</summary>
+    Public Sub CopyTo(ByVal target As PalettenCollection)
+        For Each p As Palette In Me
+            If Not target.Contains(p.CollectionKey) Then target.Add(p.Clone())
+        Next
+    End Sub
+
+    ''' <summary>The Kennzeichen of the carrier all pallets stand on; empty when none has one or they differ.</summary>
+    Public ReadOnly Property Ladungstraeger As String
+        Get
+            Dim kennzeichen = (From p As Palette In Me Select If(p.Ladungstraeger Is Nothing, "", p.Ladungstraeger.Kennzeichen)).Distinct().ToList()
+            If kennzeichen.Count <> 1 Then Return ""
+            Return kennzeichen(0)
+        End Get
+    End Property
+
+    ''' <summary>The length of the carrier all pallets stand on; 0 when none has one or the lengths differ.</summary>
+    Public ReadOnly Property LadungstraegerLaenge As Decimal
+        Get
+            Dim laengen = (From p As Palette In Me Select If(p.Ladungstraeger Is Nothing, 0D, p.Ladungstraeger.Laenge)).Distinct().ToList()
+            If laengen.Count <> 1 Then Return 0D
+            Return laengen(0)
+        End Get
+    End Property
+
 End Class

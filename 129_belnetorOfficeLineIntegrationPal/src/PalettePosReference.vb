@@ -77,6 +77,9 @@ Public Class PalettePosReference
     Public Property MengeBasisBestand As Decimal
     Public Property MengeCalculator As New belnetor.OfficeLine.Integration.MengeCalculator
 
+    ''' <summary>Client infos travelling with the reference (020 passes them through its data container).</summary>
+    Public Property Bag As Renlarex.OfficeLine.Shared.ParameterBag
+
     ''' <summary>Reserves the stock given by lagerPos on this reference.</summary>
     Public Sub Reserve(lagerPos As LagerPosition)
         ReservedLagerPos = lagerPos

@@ -239,6 +239,9 @@ Public Class PalettenEnum
         Automatik = Auto
         Manuell_Lieferant = Lieferant
         Manuell_Rueckmeldung = Ruecklieferung
+        ' names of 020: the automatic carriers and the returned ones
+        Automatisch = Auto
+        Rueckwaerts = Ruecklieferung
     End Enum
 
 End Class
