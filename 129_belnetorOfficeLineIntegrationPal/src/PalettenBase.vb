@@ -248,6 +248,9 @@ Public Class PalettenEnum
         Manuell_Rueckmeldung = Ruecklieferung
         ' name of 016 (MDE pallets): the customer's carriers, recorded outgoing by the MDE
         LT_Verursacher_KD_UaP = MdeAb
+        ' names of 020: the automatic carriers and the returned ones
+        Automatisch = Auto
+        Rueckwaerts = Ruecklieferung
     End Enum
 
 End Class
