@@ -188,10 +188,10 @@ Public Class ChargenEngineTests
             Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Register(New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXSonder())
             Try
                 Dim ctx As New GarritixContextChargen(New ChargenItem(man, "CH-ART", 0, "")) With {.Method = "Chargennummer (MHD)"}
-                ctx.ChargenItem.ErstelltDatum = New DateTime(2026, 12, 18)
+                ctx.ChargenItem.ErstelltDatum = Date.Today
                 Assert.True(man.ExecuteGARRITIX(belnetor.OfficeLine.Wawi.RENROZO.Basic.RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(belnetor.OfficeLine.Integration.abaEnum.abaGarritixListId.garritixRueckverfolgbarkeitChargenpositionSaveBefore), ctx))
-                Assert.Equal("28.12.2026", ctx.ChargenItem.Charge)
-                Assert.Equal(New DateTime(2026, 12, 28), ctx.ChargenItem.Verfallsdatum)
+                Assert.Equal(Date.Today.AddDays(10).ToString("dd.MM.yyyy"), ctx.ChargenItem.Charge)
+                Assert.Equal(Date.Today.AddDays(10), ctx.ChargenItem.Verfallsdatum)
 
                 Dim wurst As New GarritixContextChargen(New ChargenItem(man, "FW-ART", 0, "F1"))
                 wurst.ChargenItem.FaBelID = 601
