@@ -35,14 +35,4 @@ Public Module TestDatabase
         End Using
     End Function
 
-    Public Sub Execute(man As Mandant, sql As String)
-        man.MainDevice.GenericConnection.ExecuteNonQuery(sql)
-    End Sub
-
-    ''' <summary>The host runner on the file with 121's assembly as plug-in.</summary>
-    Public Function RunHost(file As String, ParamArray command As String()) As Integer
-        Dim plugin = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.OfficeLine.Wawi.UI.Belege.dll")
-        Return RenlarexHost.Program.Main({"--db", file, "--plugin", plugin}.Concat(command).ToArray())
-    End Function
-
 End Module
