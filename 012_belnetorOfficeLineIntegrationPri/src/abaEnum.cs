@@ -17,7 +17,9 @@ namespace belnetor.OfficeLine.Integration.Print
             /// as these numbers stay unchanged.
             /// </summary>
             TemporaereTabelle = 1,
-            PrintDataSource = 2
+            PrintDataSource = 2,
+            // the name 140 writes its print rows under: the info print's temporary tables
+            Infodruck = TemporaereTabelle
         }
 
         [SuppressMessage ("StyleCop.CSharp.NamingRules", "SA1300:ElementMustBeginWithUpperCaseLetter", Justification = "Enumeration")]

@@ -251,6 +251,9 @@ Public Class PalettenEnum
         ' names of 020: the automatic carriers and the returned ones
         Automatisch = Auto
         Rueckwaerts = Ruecklieferung
+        ' names of 140 (print): the supplier's carriers and the own ones given back
+        Lieferung = Lieferant
+        Eigen = Ruecklieferung
     End Enum
 
 End Class

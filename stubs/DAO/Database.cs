@@ -26,7 +26,7 @@ namespace DAO
         {
             using (var cmd = Connection.CreateCommand())
             {
-                cmd.CommandText = query;
+                cmd.CommandText = JetSql.ToSqlite(query);
                 cmd.ExecuteNonQuery();
             }
         }

@@ -9,6 +9,16 @@ namespace DAO
 
         public string Name { get; }
 
+        /// <summary>The declared length of a text column (VARCHAR(n)); 0 for a column without one (as DAO's Memo).</summary>
+        public int Size
+        {
+            get
+            {
+                var m = System.Text.RegularExpressions.Regex.Match(_rs.Types[_index] ?? "", @"\((\d+)\)");
+                return m.Success ? int.Parse(m.Groups[1].Value) : 0;
+            }
+        }
+
         public object Value
         {
             get => _rs.GetValue(_index);

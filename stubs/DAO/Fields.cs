@@ -4,12 +4,18 @@ using System.Runtime.InteropServices;
 
 namespace DAO
 {
-    public class Fields
+    public class Fields : System.Collections.IEnumerable
     {
         private readonly Recordset _rs;
         internal Fields(Recordset rs) { _rs = rs; }
 
         public int Count => _rs.Names.Count;
+
+        /// <summary>The columns in order (For Each over a recordset's fields).</summary>
+        public System.Collections.IEnumerator GetEnumerator()
+        {
+            for (var i = 0; i < Count; i++) yield return new Field(_rs, i, _rs.Names[i]);
+        }
 
         public Field this[object item]
         {

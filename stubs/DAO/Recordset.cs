@@ -20,6 +20,8 @@ namespace DAO
         private bool _open = true;
 
         internal List<string> Names { get; } = new List<string>();
+        /// <summary>The declared column types (e.g. VARCHAR(255)), for Field.Size.</summary>
+        internal List<string> Types { get; } = new List<string>();
 
         internal Recordset(Database db, string query)
         {
@@ -29,7 +31,7 @@ namespace DAO
             _table = m.Success ? m.Groups[1].Value : null;
             using (var cmd = db.Connection.CreateCommand())
             {
-                cmd.CommandText = query;
+                cmd.CommandText = JetSql.ToSqlite(query);
                 using (var r = cmd.ExecuteReader())
                 {
                     for (var i = 0; i < r.FieldCount; i++) Names.Add(r.GetName(i));
@@ -42,6 +44,16 @@ namespace DAO
                     }
                 }
             }
+            // the declared types of the query's table, by column name
+            var declared = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            if (_table != null)
+                using (var info = db.Connection.CreateCommand())
+                {
+                    info.CommandText = "PRAGMA table_info([" + _table + "])";
+                    using (var t = info.ExecuteReader())
+                        while (t.Read()) declared[t.GetString(1)] = t.IsDBNull(2) ? "" : t.GetString(2);
+                }
+            foreach (var n in Names) Types.Add(declared.TryGetValue(n, out var d) ? d : "");
         }
 
         public bool BOF => _rows.Count == 0 || _pos < 0;

@@ -78,6 +78,19 @@ namespace RenlarexHost
             if (pos != null && args.ContainsKey("Position")) pos.Bag.ShortValues["IsSelected"] = -1;
             var container = new DataContainer();
             foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) container.Fill(kv.Key.Substring(10), kv.Value);
+            // a list of the document print run given by its number (140: print start, position, invoice start, reports):
+            // Belegdruck=1 makes the print context; InfodruckHandle=<n> IstPrepareInfoDruck=1 IstUebersetzung=1 CurrentTableItemIndex=<n>
+            if (args.ContainsKey("Belegdruck"))
+                return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
+                {
+                    ConnectionID = man.MultiUserServiceMain.ConnectionId,
+                    InfodruckHandle = args.TryGetValue("InfodruckHandle", out var ih2) ? int.Parse(ih2, CultureInfo.InvariantCulture) : 0,
+                    InfodruckDatum = DateTime.Today,
+                    InfodruckDatumDelete = DateTime.Today,
+                    CurrentTableItemIndex = args.TryGetValue("CurrentTableItemIndex", out var ti2) ? int.Parse(ti2, CultureInfo.InvariantCulture) : 0,
+                    IstPrepareInfoDruck = args.TryGetValue("IstPrepareInfoDruck", out var ip) && ip != "0",
+                    IstUebersetzung = args.TryGetValue("IstUebersetzung", out var iu) && iu != "0"
+                };
             if (name.StartsWith("PrintVK", StringComparison.Ordinal) || name.StartsWith("PrintEK", StringComparison.Ordinal))
             {
                 // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO

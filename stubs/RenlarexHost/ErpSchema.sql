@@ -3446,3 +3446,13 @@ CREATE TABLE ELBELORLagerassistentDaten (
     Timestamp varchar(255) NULL
 )
 GO
+-- the main rows of the document print run's temporary tables (012 PrintEngineBelegAbf.AddMainDataSet, for 140's load carriers)
+CREATE TABLE tELBELORPrintMain (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    InfodruckId int NOT NULL,
+    InfodruckDatum datetime NOT NULL,
+    PrintPosType smallint NULL,
+    PRIMARY KEY (ConnID, ID, InfodruckId, InfodruckDatum)
+)
+GO

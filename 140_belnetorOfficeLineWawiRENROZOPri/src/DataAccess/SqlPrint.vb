@@ -7,6 +7,7 @@ Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.Core.Tools
 Imports belnetor.OfficeLine.Wawi.RENROZO.Chargen
 Imports belnetor.OfficeLine.Integration
+Imports abaEnum = belnetor.OfficeLine.Integration.Print.abaEnum
 
 Namespace DataAccess
 

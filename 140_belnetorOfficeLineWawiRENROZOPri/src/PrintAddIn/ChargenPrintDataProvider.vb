@@ -367,7 +367,7 @@ Public Class ChargenPrintDataProvider
                         For Each p As belnetor.OfficeLine.Wawi.RENROZO.Paletten.Palette In pall
                             For Each pp As belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettePosition In p.Positionen
                                 If pp.Artikelnummer = pos.Artikelnummer Then
-                                    For Each ch As belnetor.OfficeLine.Integration.Charge In pp.Chargen1
+                                    For Each ch As belnetor.OfficeLine.Integration.Charge In pp.Chargen
                                         If ch.Charge.Equals(charge.Charge) Then
                                             Dim paN As String = belnetor.OfficeLine.Wawi.RENROZO.Paletten.BasicFunctions.Versandeinheit2Palettennummer(man, pp.Versandeinheit)
                                             Dim paL As String = belnetor.OfficeLine.Wawi.RENROZO.Paletten.BasicFunctions.FormatVersandeinheit(man, pp.Versandeinheit)

@@ -47,7 +47,7 @@ Namespace PrintAddIn
 					Next
 
 					'rueck to rueck+auto 
-					colLTRueck.Merge(man, colLTAuto)
+					colLTRueck.Merge(colLTAuto)
 
 					'leere rueckpos rausnehmen
 					For i As Int32 = colLTRueck.Count - 1 To 0 Step -1

@@ -39,7 +39,7 @@ Namespace PrintAddIn
             rs.Close()
 
             ' Chargen
-            For Each ch As Paletten.Charge In palettePos.Chargen
+            For Each ch As Integration.Charge In palettePos.Chargen
                 rs = printAddIn.DbTarget.OpenRecordset("SELECT * FROM abaTblPrintPositionPalettenPosChargen WHERE 1=2")
                 rs.AddNew()
                 rs.Fields("ID").Value = index
@@ -87,10 +87,10 @@ Namespace PrintAddIn
 
                 ' Hier die Chargen der positionen auf die Chargen des Collis übertragen, da diese bei Chargenreinen WEs sonst fehlen.
                 If col.Chargen.Count = 0 Then
-                    For Each ch As Paletten.Charge In palettePos.Chargen
-                        Dim tmpCharge As Paletten.Charge = ch.Clone()
+                    For Each ch As Integration.Charge In palettePos.Chargen
+                        Dim tmpCharge As Integration.Charge = ch.Clone()
                         tmpCharge.Menge = col.Menge
-                        col.Chargen.Add(tmpCharge.ToCharge())
+                        col.Chargen.Add(tmpCharge)
                     Next
                 End If
 

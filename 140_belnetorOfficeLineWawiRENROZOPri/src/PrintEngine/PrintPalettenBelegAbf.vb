@@ -7,6 +7,7 @@ Imports Renlarex.OfficeLine.Data
 Imports Renlarex.OfficeLine.Engine
 Imports Renlarex.OfficeLine.Wawi.BelegEngine
 Imports Renlarex.OfficeLine.Wawi.LagerEngine
+Imports BasicFunctions = belnetor.OfficeLine.Wawi.RENROZO.Paletten.BasicFunctions
 
 Namespace PrintEngine
 	''' <summary>
@@ -167,7 +168,7 @@ Namespace PrintEngine
             _cmdPalPos.Add(SqlPrint.PalettePositionPrintSaveCommand(palPos, Me._printEngine))
 
             ' 4 Chargen                                     
-            For Each charge As Paletten.Charge In palPos.Chargen
+            For Each charge As Integration.Charge In palPos.Chargen
                 _cmdPalPosCh.Add(SqlPrint.PalettePositionChargePrintSaveCommand(palPos, charge, Me._printEngine))
             Next
 
@@ -200,7 +201,7 @@ Namespace PrintEngine
                     Dim lt As ILadungstraeger = ladungstraegerAuto(c)
                     lt.Verursacher = PalettenEnum.AbfLadungstraegerVerursacher.Lieferant
                 Next
-                ladungstraegerLief.Merge(Me._printEngine.Mandant, ladungstraegerAuto)
+                ladungstraegerLief.Merge(ladungstraegerAuto)
                 For c As Integer = ladungstraegerLief.Count - 1 To 0 Step -1
                     Dim lt As ILadungstraeger = ladungstraegerLief(c)
                     If lt.Anzahl = 0 Then

@@ -16,6 +16,7 @@ Imports belnetor.OfficeLine.Integration.Print
 Imports belnetor.Shared.Data
 Imports belnetor.Sage100.Integration.Telrirel
 Imports Renlarex.OfficeLine.Data.Entities
+Imports ArtikelMengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart
 
 Namespace PrintEngine
 
@@ -227,7 +228,7 @@ Namespace PrintEngine
                     If palPos.Artikelnummer <> _printEngine.BelegPosition.Artikelnummer Then
                         Continue For
                     End If
-                    For Each palCharge As Paletten.Charge In palPos.Chargen
+                    For Each palCharge As Integration.Charge In palPos.Chargen
                         If Not palCharge.Charge.Equals(charge.Charge) Then
                             Continue For
                         End If
@@ -238,11 +239,11 @@ Namespace PrintEngine
                         End If
                         ' The short and long forms come from the same shipping unit, so both lists
                         ' always hold the same number of entries.
-                        palettennummernKurz.Append(Paletten.BasicFunctions.Versandeinheit2Palettennummer(_printEngine.Mandant, palPos.Versandeinheit))
+                        palettennummernKurz.Append(RENROZO.Paletten.BasicFunctions.Versandeinheit2Palettennummer(_printEngine.Mandant, palPos.Versandeinheit))
                         If palettennummernLang.Length > 0 Then
                             palettennummernLang.Append(", ")
                         End If
-                        palettennummernLang.Append(Paletten.BasicFunctions.FormatVersandeinheit(_printEngine.Mandant, palPos.Versandeinheit))
+                        palettennummernLang.Append(RENROZO.Paletten.BasicFunctions.FormatVersandeinheit(_printEngine.Mandant, palPos.Versandeinheit))
                     Next
                 Next
             Next

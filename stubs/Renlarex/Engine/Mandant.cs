@@ -279,6 +279,8 @@ namespace Renlarex.OfficeLine.Engine
         /// <summary>The field's type as the host enum (FieldType holds it, or its number).</summary>
         public UserDefinedFieldType Typ => FieldType is UserDefinedFieldType t ? t : (UserDefinedFieldType)Convert.ToInt32(FieldType ?? 0, CultureInfo.InvariantCulture);
         public bool Nullable { get; }
+        /// <summary>The name 140 reads Nullable under.</summary>
+        public bool IsNullable => Nullable;
         public string DefaultValue { get; }
         public object Value { get; set; }
     }

@@ -15,6 +15,8 @@ namespace Renlarex.Core.Tools
         /// <summary>A date as Germans write it: dd.MM.yyyy.</summary>
         public static string DateToGerman(DateTime value) => value.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture);
         public static string DateToSqlServer(DateTime value) => DateToAdo(value, true);
+        /// <summary>A date literal of Access (Jet) SQL: #MM/dd/yyyy HH:mm:ss#.</summary>
+        public static string DateToJet(DateTime value) => "#" + value.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) + "#";
 
         public static bool IsDate(object value)
         {

@@ -62,6 +62,9 @@ namespace Renlarex.OfficeLine.Engine
         // name of 021 (internal production orders): the unit a production order counts in, its stock unit
         OF = LagerMengeneinheit,
         // name of 181: the quantity of a stock position as booked, in the stock unit
-        Realmenge = LagerMengeneinheit
+        Realmenge = LagerMengeneinheit,
+        // name of 140 (batch print): the trade unit of a document position, compared with the position's Mengenart
+        // (Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Handelsmengenart = 1)
+        Handelseinheit = 1
     }
 }

@@ -55,6 +55,9 @@ namespace Renlarex.OfficeLine.Data.Entities
         aoPreisME = Handelsmengenart,
         aoUmPackME = Verpackungsmengenart,
         aoLagerME = Lagermengenart,
-        aoSonderMEart = Basismengenart
+        aoSonderMEart = Basismengenart,
+        // names of 140's batch print: base, trade and sales packing unit
+        HandelsME = Handelsmengenart,
+        VerkaufsVPME = Verpackungsmengenart
     }
 }

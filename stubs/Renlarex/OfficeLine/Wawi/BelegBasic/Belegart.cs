@@ -33,6 +33,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
         public short GleichgewichtsStatistikBerechnetWirkung { get; set; }
         public bool GleichgewichtsStatistikRetour { get; set; }
         public bool GleichgewichtsStatistikKommissionGeliefert { get; set; }
+        /// <summary>Sign of a return in the balance statistics (column GGRetourWirkung).</summary>
+        public short GleichgewichtsStatistikRetourWirkung { get; set; }
 
         /// <summary>The user fields (USER_* columns) of the document type's row in KHKEKBelegarten / KHKVKBelegarten.</summary>
         public UserDefinedFieldCollection UserProperties(Mandant man)

@@ -71,6 +71,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
                         GleichgewichtsStatistikBerechnetWirkung = Short(r, "GGBerechnetWirkung"),
                         GleichgewichtsStatistikRetour = Flag(r, "GGRetour"),
                         GleichgewichtsStatistikKommissionGeliefert = Flag(r, "GGKommissionGeliefert"),
+                        GleichgewichtsStatistikRetourWirkung = Short(r, "GGRetourWirkung"),
                         StatistikUmsatzWirkung = Short(r, "StatistikUmsatzWirkung")
                     };
                 }

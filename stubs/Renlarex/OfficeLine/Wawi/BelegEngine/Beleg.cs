@@ -157,6 +157,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool HatAbsolutrabatt3 { get; set; }
         public bool HatFolgebeleg { get; set; }
         public int HandleReferenzbeleg { get; set; }
+        /// <summary>How many documents this one refers to: the one of HandleReferenzbeleg, or none.</summary>
+        public int BelegHandleReferenzbelegeCount => HandleReferenzbeleg != 0 ? 1 : 0;
         public int VorgangsHandle { get; set; }
         public BelegVorgangItem Hauptvorgang { get; set; } = new BelegVorgangItem();
         public string HauptvorgangsMatchcode { get; set; }
