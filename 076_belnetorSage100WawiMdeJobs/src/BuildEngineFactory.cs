@@ -46,12 +46,12 @@ namespace belnetor.Sage100.Wawi.Mde.Jobs
             var assemblyName = split[0].Trim();
             var typeName = split[1].Trim();
 
-            // With the RVB feature present, a pallet variant in the ".RVB" assembly with
+            // With the RVB feature present, a pallet variant in the ".RENROZO" assembly with
             // "Paletten" appended to the type name is tried first, silently; e.g. "X, X.Build"
-            // becomes "X.RVB, X.RVB.BuildPaletten". The plain type is used if that fails.
-            if (tryRetrievePalettenVersion && BasicFunctions.HasRVB() && !assemblyName.EndsWith("RVB"))
+            // becomes "X.RENROZO, X.RENROZO.BuildPaletten". The plain type is used if that fails.
+            if (tryRetrievePalettenVersion && BasicFunctions.HasRVB() && !assemblyName.EndsWith("RENROZO"))
             {
-                var result = CreateBuildEngine(assemblyName + ".RVB", typeName.Replace(assemblyName, assemblyName + ".RVB") + "Paletten", true);
+                var result = CreateBuildEngine(assemblyName + ".RENROZO", typeName.Replace(assemblyName, assemblyName + ".RENROZO") + "Paletten", true);
                 if (result != null) return result;
             }
 

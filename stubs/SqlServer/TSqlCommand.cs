@@ -168,7 +168,7 @@ namespace SqlServerStandIn
                 }
                 if (_connection != null && TSqlProcedures.TryDefine(_connection, CommandText)) return -1;
                 var text = TranslatedText;
-                var script = TSqlScript.Parse(text);
+                var script = TSqlScript.Parse(text) ?? TSqlScript.SplitStatements(text);
                 if (script == null)
                 {
                     int n = Prepared(text).ExecuteNonQuery();

@@ -40,6 +40,19 @@ namespace SqlServerStandIn
             return control ? nodes : null;
         }
 
+        /// <summary>A batch of several statements written without semicolons (T-SQL needs none): its statements, split as
+        /// Parse splits them; null for a single statement, a batch with semicolons or a CTE.</summary>
+        public static List<TSqlNode> SplitStatements(string translated)
+        {
+            var literals = new List<string>();
+            var code = TSqlTranslator.Protect(translated, literals);
+            if (code.Contains(";") || TSqlTranslator.IsWord(code.TrimStart(), 0, "WITH")) return null;
+            int pos = 0;
+            bool control = false;
+            var nodes = ParseList(code, ref pos, false, literals, ref control);
+            return nodes.Count > 1 ? nodes : null;
+        }
+
         private static List<TSqlNode> ParseList(string code, ref int pos, bool inBlock, List<string> literals, ref bool control)
         {
             var nodes = new List<TSqlNode>();

@@ -91,6 +91,50 @@ namespace Mde.Tests
             }
         }
 
+        private const string Typ074 = "belnetor.Sage100.Wawi.Mde, belnetor.Sage100.Wawi.Mde.Builders.";
+
+        /// <summary>The engine 076's factory makes for a document type's "type" (as the processing task VerarbeitungMdeBelege
+        /// does), on data/mde-pal-task-seed.sql.</summary>
+        private static IMdeBuildEngine Engine(Mandant man, string type, long mdeBelId) =>
+            belnetor.Sage100.Wawi.Mde.Jobs.BuildEngineFactory.GetBuildEngine(type, man, 2026,
+                MdeBelegeData.Get(man.MainDevice.RealConnection, null, 1, 7, "MDE01", mdeBelId, TableMode.Standard), true);
+
+        private static string NewTaskFile()
+        {
+            var file = NewFile();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "mde-pal-task-seed.sql") });
+            return file;
+        }
+
+        // MDE-25/26 as the processing task reaches them: with the pallet assemblies there, 076's factory takes 078's
+        // pallet variant of the 074 builder a document type names; 078's own builders are taken as named.
+        [Fact]
+        public void BuildEngineFactory_TakesPalettenVariants()
+        {
+            using (var man = MdeDatabase.Open(NewTaskFile()))
+            {
+                Assert.IsType<MdeBuildAbfPaletten>(Engine(man, Typ074 + "MdeBuildAbf", Wareneingang));
+                Assert.IsType<MdeBuildLagerKorrekturPaletten>(Engine(man, Typ074 + "MdeBuildLagerKorrektur", 2612180101));
+                Assert.IsType<PalFreigabe>(Engine(man, "belnetor.Sage100.Wawi.Mde.RENROZO, belnetor.Sage100.Wawi.Mde.RENROZO.Builders.PalFreigabe", 2612180106));
+            }
+        }
+
+        // MDE-25 (the path without the licence): a document type marked istVerarbeitenNOP is only set processed by the
+        // pallet variant, without the licence check, the pre-builders or an ERP booking.
+        [Fact]
+        public void NopDocumentType_SetProcessedWithoutLicence()
+        {
+            using (var man = MdeDatabase.Open(NewTaskFile()))
+            {
+                var engine = Engine(man, Typ074 + "MdeBuildDummy", 2612180107);
+                Assert.IsType<MdeBuildDummyPaletten>(engine);
+                engine.Prepare();
+                engine.Execute();
+                Assert.NotEqual(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612180107")));
+                Assert.Equal(0L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungen")));
+            }
+        }
+
         // MDE-28: place 11 holds none of the received articles, so the check finds a shortage; booking the shortage makes
         // one stock job with a receipt (ZM) per article and place, after which the same check passes.
         [Fact]

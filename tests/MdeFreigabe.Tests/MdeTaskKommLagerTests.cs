@@ -1,0 +1,46 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using belnetor.Sage100.Wawi.Mde.Jobs;
+using Dapper;
+using Renlarex.OfficeLine.Engine;
+using RenlarexHost;
+using Xunit;
+
+namespace MdeFreigabe.Tests
+{
+    /// <summary>TASK-06 (key BelegfreigabeKommLager -> BelegfreigabeKommLagerJob) on mdefreigabe-seed.sql and
+    /// mde-task-komm.sql (settings rows of abaMdeKommLagerEinstellungen).</summary>
+    public class MdeTaskKommLagerTests : IDisposable
+    {
+        private readonly string _dir = Path.Combine(Path.GetTempPath(), "mdetaskkl-" + Guid.NewGuid().ToString("N"));
+
+        public MdeTaskKommLagerTests() => Directory.CreateDirectory(_dir);
+
+        public void Dispose() => Directory.Delete(_dir, true);
+
+        private Mandant Open() =>
+            HostSession.Open(Path.Combine(_dir, "erp.db"), 1, new[]
+            {
+                Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "mdefreigabe-seed.sql"),
+                Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "mde-task-komm.sql")
+            });
+
+        // TASK-06 (rule): the refill run of a settings row without a target store is refused by its check; the job queues
+        // the error as a mail to the address of the row and reports it.
+        [Fact]
+        public void Settings_without_target_store_are_refused_and_mailed()
+        {
+            using (var man = Open())
+            {
+                var job = new BelegfreigabeKommLagerJob(man, new List<int> { 2 });
+                job.Execute();
+
+                Assert.Contains("Ziel-Standort, Ziel-Komm.-Zone, Ziellager oder Ziellagerplatz", job.Errors.GetDescriptionSummary());
+                var mail = man.MainDevice.ConnectionAdoNet.RealConnection.QuerySingle("SELECT MailTo, MailSubject FROM abaMailVersand");
+                Assert.Equal("lager@example.com", (string)mail.MailTo);
+                Assert.Equal("Fehler bei Kommissionierlager füllen Datensatz: ohne Ziel (ID: 2)", (string)mail.MailSubject);
+            }
+        }
+    }
+}
