@@ -51,15 +51,15 @@ Public Class EdifactJobTests
     <Fact>
     Public Sub AusgabeSatz_PR_WritesRecordByLayout()
         Using man = Open()
-            Assert.Equal("PR100300123    20261215EUR1             ", Satz(Opened(man), man, "PR"))
+            Assert.Equal("PR100300123    20261215EUR0             ", Satz(Opened(man), man, "PR"))
         End Using
     End Sub
 
-    ' EDI-08: outgoing AR record: constant, number (left, padded), date yyyyMMdd, currency, test flag, blanks.
+    ' EDI-08: outgoing AR record: constant, number (left, padded), date yyyyMMdd, currency, test flag (0: none set), blanks.
     <Fact>
     Public Sub AusgabeSatz_AR_WritesRecordByLayout()
         Using man = Open()
-            Assert.Equal("AR100300123    20261215EUR1             ", Satz(Opened(man), man, "AR"))
+            Assert.Equal("AR100300123    20261215EUR0             ", Satz(Opened(man), man, "AR"))
         End Using
     End Sub
 
@@ -190,7 +190,7 @@ Public Class EdifactJobTests
             Dim beleg As New Beleg(man, Erfassungsart.Verkauf)
             Assert.True(beleg.Load(4711))
             Dim abf As Object = New Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg)
-            Assert.Equal("AR100300123    20261215EUR1             ", CStr(edi.AusgabeSatzEDI2(abf, 1, "AR100", 40, "AR")))
+            Assert.Equal("AR100300123    20261215EUR0             ", CStr(edi.AusgabeSatzEDI2(abf, 1, "AR100", 40, "AR")))
             Assert.Equal("D10000", CStr(edi.FKTILN("4012345000009")))
             Assert.True(CBool(edi.gReset(oMan)))
         End Using
