@@ -65,6 +65,37 @@ namespace RenlarexHost
                     case L.WawiInventurHistorieAfterInsert: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextWawiInventurHistorieAfterInsert(man, id, zl);
                 }
             }
+            // the stock-posting data service's events (096) on one booking for the events of one run: BuchungsID=<n> (a saved
+            // booking of ELBELORLagerplatzbuchungen) or a new one Artikelnummer=<a> [AuspraegungID=<n>]; Charge=<batch> the
+            // batch entry; the stock assistant's serial-number line (097): Seriennummer=<sn> [Timestamp=<t>];
+            // Container.<f>=<v> [VersionStamp=<v>] the service's container
+            switch (id)
+            {
+                case L._512List: case L._497List: case L._494List: case L._495List: case L._515List: case L._516List:
+                case L.LagerbuchungAssistentProxySeriennummerToContainer: case L.LagerbuchungAssistentProxyContainerToSeriennummer:
+                    if (Stock.Man != man)
+                    {
+                        var serial = new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.SeriennummerPosition { Seriennummer = args.TryGetValue("Seriennummer", out var s) ? s : null };
+                        if (args.TryGetValue("Timestamp", out var ts)) serial.Bag.StringValues["Timestamp"] = ts;
+                        Stock = (man, Buchung(man, args), new Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragTransfer { Charge = args.TryGetValue("Charge", out var ch) ? ch : null }, serial);
+                    }
+                    var lc = new DataContainer { VersionStamp = args.TryGetValue("VersionStamp", out var vs) ? vs : null };
+                    foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) lc.Fill(kv.Key.Substring(10), kv.Value);
+                    PrintContainer = lc;
+                    var charge = Stock.Charge;
+                    var sn = Stock.Serial;
+                    switch (id)
+                    {
+                        case L._512List: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyAfterLoad(man, id, Stock.Buchung);
+                        case L._497List: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyEnable(man, id, Stock.Buchung);
+                        case L._494List: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyContainerToLagerbuchung(man, id, Stock.Buchung, lc);
+                        case L._495List: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyLagerbuchungToContainer(man, id, Stock.Buchung, lc);
+                        case L._515List: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyContainerChargeToLagerbuchungCharge(man, id, charge, lc);
+                        case L._516List: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyLagerbuchungChargeToContainerCharge(man, id, charge, lc);
+                        case L.LagerbuchungAssistentProxySeriennummerToContainer: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungAssistentProxySeriennummerToContainer(man, sn, lc);
+                        default: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungAssistentProxyContainerToSeriennummer(man, sn, lc);
+                    }
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -143,6 +174,7 @@ namespace RenlarexHost
                     return new GarritixContextBelegPosition(man, id, pos);
                 // the document proxy loaded (042)
                 case L.BelegAfterLoad:
+                case L._166List: // 096: its pair of list 167
                     return new GarritixContextBelegProxyAfterLoad(man, id, beleg);
                 case L.VKBelegProxyBeforeTransform:
                 case L.VKBelegProxyAfterTransform:
@@ -188,7 +220,16 @@ namespace RenlarexHost
                     if (kopie != null) beleg.Positionen.Add(kopie);
                     return new GarritixContextBelegPositionCopy(man, id, pos, kopie);
                 case L.Beleg_Prüfen:
+                // the consignment stock (070): the save confirmed
+                case L.VkBelegSaveConfirmation:
+                case L.EkBelegSaveConfirmation:
                     return new GarritixContextBelegBeforeSave(man, id, beleg);
+                // the consignment stock (070): before a position's article is set, an order position saved
+                case L.VkBelegPositionBeforeSetArtikel:
+                case L.EkBelegPositionBeforeSetArtikel:
+                case L.VkBestellungAfterSave:
+                case L.EkBestellungAfterSave:
+                    return new GarritixContextBelegPosition(man, id, pos);
                 // the Wawi extension's events (164): save, position, transform of an order/delivery note
                 case L.WawiEk:
                 case L.WawiVk:
@@ -247,12 +288,15 @@ namespace RenlarexHost
                     return new GarritixContextBelegSaveArchiv(man, id, beleg);
                 case L.BelegAfterSave:
                 case L.BelegVorsystemAfterSave:
+                case L._204List: // 096: the document proxy saved
+                case L._205List:
                     return new GarritixContextBelegProxyAfterSave(man, id, beleg);
                 case L.BelegAfterDelete:
                 case L.BelegVorsystemAfterDelete:
                     return new GarritixContextBelegProxyAfterDelete(man, id, beleg);
                 case L.BelegToBelegContainer:
                 case L.BelegProxyToContainer:
+                case L.BelegProxyBelegToContainerEK: // 096: list 227
                 case L.BelegToBelegProxyContainer:
                     PrintContainer = container;
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
@@ -310,10 +354,14 @@ namespace RenlarexHost
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
                 case L.BelegPositionToDataContainer:
                 case L.Belegposition_BelegProxyToContainer:
+                case L._249List: // 096: a document position into the proxy's container position
+                case L._250List:
                     PrintContainer = container;
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
                 case L.DataContainerToBelegPosition:
                 case L.Belegposition_BelegProxyFromContainer:
+                case L._247List: // 096: the proxy's container position into the document position
+                case L._248List:
                     return new GarritixContextBelegPositionProxyContainerPositionToBelegPosition(man, id, pos, container);
                 case L.BelegProxyBeforeSave:
                 case L.BelegProxyBeforeSaveUndClose:
@@ -347,6 +395,28 @@ namespace RenlarexHost
 
         internal static DataContainer PrintContainer;
 
+        /// <summary>The stock booking of one run's stock-posting events, its batch entry and the assistant's serial-number line.</summary>
+        private static (Mandant Man, Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung Buchung, Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragTransfer Charge, Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.SeriennummerPosition Serial) Stock;
+
+        private static Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung Buchung(Mandant man, Dictionary<string, string> args)
+        {
+            var b = new Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung(man, DateTime.Today, (short)DateTime.Today.Year);
+            if (!args.TryGetValue("BuchungsID", out var bid))
+            {
+                b.Artikelnummer = args.TryGetValue("Artikelnummer", out var a) ? a : null;
+                b.AuspraegungsHandle = args.TryGetValue("AuspraegungID", out var ap) ? int.Parse(ap, CultureInfo.InvariantCulture) : 0;
+                return b;
+            }
+            var where = "Mandant = " + man.Id + " AND BuchungsID = " + int.Parse(bid, CultureInfo.InvariantCulture);
+            if (!man.MainDevice.Lookup.RowExists("BuchungsID", "ELBELORLagerplatzbuchungen", where)) throw new ArgumentException("stock booking " + bid + " not found");
+            b.BuchungsHandle = int.Parse(bid, CultureInfo.InvariantCulture);
+            b.Artikelnummer = man.MainDevice.Lookup.GetString("Artikelnummer", "ELBELORLagerplatzbuchungen", where);
+            b.AuspraegungsHandle = man.MainDevice.Lookup.GetInt32("AuspraegungID", "ELBELORLagerplatzbuchungen", where);
+            b.MengeLager = man.MainDevice.Lookup.GetDecimal("MengeLager", "ELBELORLagerplatzbuchungen", where);
+            b.MengeBasis = man.MainDevice.Lookup.GetDecimal("MengeBasis", "ELBELORLagerplatzbuchungen", where);
+            return b;
+        }
+
         private static (Mandant Man, int Tan, Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion Ta) Booking;
 
         /// <summary>After the handlers: a save event that passed saves the document; the document is printed.</summary>
@@ -354,6 +424,15 @@ namespace RenlarexHost
         {
             if (ctx is GarritixContextBelegProxyServiceCall created && created.Beleg != null) beleg = created.Beleg; // a new document of the call (139)
             if (ctx is Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme iu && iu.Inventur.Errors.NumberOfErrors > 0) Console.WriteLine("Inventur errors:\n" + iu.Inventur.Errors.GetDescriptionSummary());
+            if (beleg == null && Stock.Buchung != null && ctx.GetType().Namespace == "Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine")
+            {
+                // the booking's and the container's values after the stock-posting events
+                Console.WriteLine("stock booking " + Stock.Buchung.BuchungsHandle + " " + Stock.Buchung.Artikelnummer + string.Concat(Stock.Buchung.GarritixProperties.Keys.Select(k => " [" + k + "=" + Value(Stock.Buchung.GarritixProperties, k) + "]")));
+                if (Stock.Charge.GARRITIXProperties.Keys.Any()) Console.WriteLine("  batch " + Stock.Charge.Charge + string.Concat(Stock.Charge.GARRITIXProperties.Keys.Select(k => " [" + k + "=" + Value(Stock.Charge.GARRITIXProperties, k) + "]")));
+                if (Stock.Serial.Bag.Keys.Any()) Console.WriteLine("  serial number " + Stock.Serial.Seriennummer + string.Concat(Stock.Serial.Bag.Keys.Select(k => " [" + k + "=" + Value(Stock.Serial.Bag, k) + "]")));
+                if (ctx is Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungProxyEnable en) Console.WriteLine("  read-only: " + en.ReadOnlyFieldList + "; hidden: " + en.HiddenFieldList + "; disabled: " + en.DisabledFieldList);
+                if (PrintContainer != null) Console.WriteLine("  container: " + string.Join(", ", PrintContainer.FieldEntries.Select(f => f.Key + "=" + f.Value)) + " VersionStamp=" + PrintContainer.VersionStamp);
+            }
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))

@@ -111,6 +111,10 @@ namespace RenlarexHost
         public static List<Assembly> LoadPlugins(IEnumerable<string> files)
         {
             var list = new List<Assembly>();
+            // the host's folder holds every installed module: an assembly asked for by name (072 for 163's factory,
+            // belnetor.RENROZO for 029's check whether RENROZO is installed) is found beside any loaded plug-in
+            AppDomain.CurrentDomain.AssemblyResolve += (s, e) => list.Select(a => Path.Combine(Path.GetDirectoryName(a.Location), new AssemblyName(e.Name).Name + ".dll"))
+                                                                     .Where(File.Exists).Select(Assembly.LoadFrom).FirstOrDefault();
             foreach (var f in files ?? Enumerable.Empty<string>())
             {
                 var asm = Assembly.LoadFrom(Path.GetFullPath(f));

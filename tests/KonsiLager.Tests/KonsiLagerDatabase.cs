@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using RenlarexHost;
 using Renlarex.OfficeLine.Engine;
 using Xunit;
@@ -8,20 +9,21 @@ using Xunit;
 
 namespace KonsiLager.Tests
 {
-    /// <summary>A company database with the schema, the document seed of 030 and one seed of this area, copied for each test.</summary>
+    /// <summary>A company database with the schema, the document seed of 030 and the seeds of this area, copied for each test.</summary>
     public static class KonsiLagerDatabase
     {
         private static readonly System.Collections.Generic.Dictionary<string, string> Templates = new System.Collections.Generic.Dictionary<string, string>();
 
         public static string Data(string name) => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", name);
 
-        public static string NewFile(string seed)
+        public static string NewFile(params string[] seeds)
         {
+            var seed = string.Join("+", seeds);
             if (!Templates.TryGetValue(seed, out var template))
             {
                 template = Path.Combine(Path.GetTempPath(), "wawi3-template-" + Guid.NewGuid().ToString("N") + ".db");
                 HostSession.CreateDatabase(template, 1, HostSession.DefaultUser);
-                HostSession.Seed(template, new[] { Data("telrirel-seed.sql"), Data(seed) });
+                HostSession.Seed(template, new[] { Data("telrirel-seed.sql") }.Concat(seeds.Select(Data)));
                 Templates[seed] = template;
             }
             var file = Path.Combine(Path.GetTempPath(), "wawi3-" + Guid.NewGuid().ToString("N") + ".db");

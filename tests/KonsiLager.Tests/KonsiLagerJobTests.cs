@@ -73,26 +73,49 @@ namespace KonsiLager.Tests
             }
         }
 
-        // KONSI-01 through 070's handler (host runner): a parked document and a document without a Konsi bin pass without
-        // a booking; for a Konsi document the factory does not know the save lists 070 hands it (left as the code has it).
+        // KONSI-01 through 070's handler (host runner): the save books the Konsi transfer; a parked document and a document
+        // without a Konsi bin pass without a booking.
         [Fact]
-        public void GarritixHandler_SkipsOrStopsAtFactory()
+        public void GarritixHandler_BooksOrSkips()
         {
             var file = KonsiLagerDatabase.NewFile("konsi-seed.sql");
-            Assert.Equal(1, KonsiLagerDatabase.Run(file, Plugins, "garritix", "VkBelegAfterSave", "BelID=2"));
+            Assert.Equal(0, KonsiLagerDatabase.Run(file, Plugins, "garritix", "VkBelegSaveConfirmation+VkBelegAfterSave", "BelID=2"));
             using (var man = KonsiLagerDatabase.Open(file))
             {
+                Assert.Equal(1, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaKonsiLagerplatzBuchung where Mandant = 1 and BelPosId = 201"));
+                man.MainDevice.Execute("delete from abaKonsiLagerplatzBuchung");
+                man.MainDevice.Execute("delete from ELBELORLagerplatzbuchungen");
                 var handler = new GarritixHandler();
                 var geparkt = Lieferschein(man);
                 geparkt.Speichermode = BelegSpeicherstatus.SpeichermodusGeparkt;
                 Assert.True(handler.Entry(new GarritixContextBelegBeforeSave(man, L.VkBelegSaveConfirmation, geparkt)));
 
-                var ex = Assert.Throws<NotImplementedException>(() => handler.Entry(new GarritixContextBelegBeforeSave(man, L.VkBelegSaveConfirmation, Lieferschein(man))));
-                Assert.Contains("VkBelegSaveConfirmation", ex.Message);
-
                 man.MainDevice.Execute("delete from abaKonsiLagerAdresse");
                 Assert.True(handler.Entry(new GarritixContextBelegBeforeSave(man, L.VkBelegSaveConfirmation, Lieferschein(man))));
                 Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from ELBELORLagerplatzbuchungen"));
+            }
+        }
+
+        // KONSI-03: with RENROZO installed 070's save reaches 072's pallet variant: the Konsi transfer (KU, HL-01 -> Konsi bin)
+        // carries the position's pallet under its booking; the document's delete takes the booking back.
+        [Fact]
+        public void GarritixHandler_PalettenVariante()
+        {
+            var file = KonsiLagerDatabase.NewFile("konsi-seed.sql", "konsi-paletten-seed.sql");
+            var plugins = new[] { "belnetor.Sage100.Wawi.KonsiLager.GARRITIX.dll", "belnetor.Sage100.Wawi.KonsiLager.RENROZO.dll" };
+            Assert.Equal(0, KonsiLagerDatabase.Run(file, plugins, "garritix", "VkBelegSaveConfirmation+VkBelegAfterSave", "BelID=2"));
+            using (var man = KonsiLagerDatabase.Open(file))
+            {
+                var b = man.MainDevice.QueryFirstOrDefault<dynamic>("select BuchungsID, Bewegungsart, HerkunftsLPKennung, ZielLPKennung from ELBELORLagerplatzbuchungen where Mandant = 1");
+                Assert.Equal("KU", (string)b.Bewegungsart);
+                Assert.Equal(2L, (long)b.ZielLPKennung);
+                Assert.Equal(340123450000009017L, man.MainDevice.QueryFirstOrDefault<long>("select Versandeinheit from abaLagerPaletten where Mandant = 1 and BuchungsID = " + (long)b.BuchungsID));
+            }
+            Assert.Equal(0, KonsiLagerDatabase.Run(file, plugins, "garritix", "VkBelegAfterPreSave", "BelID=2"));
+            using (var man = KonsiLagerDatabase.Open(file))
+            {
+                Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from ELBELORLagerplatzbuchungen where Mandant = 1"));
+                Assert.Equal(36m, man.MainDevice.QueryFirstOrDefault<decimal>("select Bestand from ELBELORLagerplatzbestaende where Mandant = 1 and PlatzID = 1 and Artikelnummer = 'A-100'"));
             }
         }
 

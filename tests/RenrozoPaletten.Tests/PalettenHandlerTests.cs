@@ -53,6 +53,50 @@ namespace RenrozoPaletten.Tests
             Assert.Contains("container: belnetorPalettenLadungstraegerJson={\"LtAuto\":[],\"LtLief\":[{\"UserDefinedFieldsClassName\":\"Ladungstraeger\",\"Mandant\":1,\"Ladungstraeger\":\"EURO\"", output.ToString());
         }
 
+        private static string Output(string file, string[] plugins, params string[] command)
+        {
+            var output = new StringWriter();
+            var old = Console.Out;
+            Console.SetOut(output);
+            try { Assert.Equal(0, PalDatabase.Run(file, plugins, command)); }
+            finally { Console.SetOut(old); }
+            return output.ToString();
+        }
+
+        // RNZ-40: saving delivery note 7001 (type VLS with load carriers) stores the pallet's EURO as automatic carrier beside
+        // the 2 delivered ones and books both to the customer's lending account (the lending job is refused by its licence).
+        [Fact]
+        public void BelegSpeichern_LadungstraegerUndVerleihbuchungen()
+        {
+            var file = NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql");
+            Assert.Equal(0, PalDatabase.Run(file, Gx, "garritix", "_64List", "BelID=7001"));
+            Assert.Equal(1, Count(file, "select Anzahl from abaVKLadungstraeger where BelId = 7001 and Verursacher = 0 and Ladungstraeger = 'EURO'"));
+            Assert.Equal(3, Count(file, "select Bestand from abaVerleihbestaende where Artikelnummer = 'LT-EURO' and Empfaenger = 'D10000'"));
+        }
+
+        // RNZ-40: the entry dialog's service call builds the automatic carriers from the pallets the line's VBA string names.
+        [Fact]
+        public void ServiceCall_LadungstraegerAusPalettenDerPosition()
+        {
+            var file = NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql");
+            var output = Output(file, Gx, "garritix", "_248List+_186List+_226List", "BelID=7001", "Position=1",
+                "Container.belnetorBelegPositionPalettenLadungstraegerVBA=340123450000001014::2026::0::HL::40", "ServiceCall=LadungstraegerErfassungPrepareDialog");
+            Assert.Contains("belnetorPalettenLadungstraegerJson={\"LtAuto\":[{\"UserDefinedFieldsClassName\":\"Ladungstraeger\",\"Mandant\":1,\"Ladungstraeger\":\"EURO\"", output);
+        }
+
+        // RNZ-41: loading stock booking 501 lists its pallet for the stock-posting screen, the pallet fields are read-only
+        // and go into the container; the external batch travels from the container to the batch entry and back.
+        [Fact]
+        public void Lagerbuchung_PalettenUndChargeExtern()
+        {
+            var file = NewFile("pal-lagerbuchung-seed.sql");
+            var output = Output(file, Gx, "garritix", "_512List+_497List+_495List", "BuchungsID=501");
+            Assert.Contains("read-only: belnetorVersandeinheitenPosFlatItems,belnetorVersandeinheitenSerialisiert; hidden: ;", output);
+            Assert.Contains("container: belnetorIstVeArtikel=-1, belnetorVersandeinheitenSerialisiert=340123450000001014 (40", output);
+            output = Output(NewFile(), Gx, "garritix", "_515List+_516List", "Artikelnummer=K-100", "Charge=C1", "Container.belnetorChargeExtern=EXT-7");
+            Assert.Contains("batch C1 [belnetorChargeExtern=EXT-7]", output);
+        }
+
         // RNZ-48: the workstation's printer, report, scale and bin are stored as properties of the client.
         [Fact]
         public void ClientEinstellungen_Speichern()

@@ -19,7 +19,8 @@ namespace belnetor.Shared.Tools
             if (source == null || dest == null) return;
             foreach (var sp in source.GetType().GetProperties(BindingFlags.Instance | BindingFlags.Public).Where(p => p.CanRead && p.GetIndexParameters().Length == 0))
             {
-                var dp = dest.GetType().GetProperty(sp.Name, BindingFlags.Instance | BindingFlags.Public);
+                // a property hidden by one of the same name (new) in a derived type stands twice: the type's own one is taken
+                var dp = dest.GetType().GetProperties(BindingFlags.Instance | BindingFlags.Public).Where(p => p.Name == sp.Name).OrderBy(p => p.DeclaringType == dest.GetType() ? 0 : 1).FirstOrDefault();
                 if (dp == null || !dp.CanWrite || dp.GetIndexParameters().Length > 0 || !dp.PropertyType.IsAssignableFrom(sp.PropertyType)) continue;
                 dp.SetValue(dest, sp.GetValue(source));
             }

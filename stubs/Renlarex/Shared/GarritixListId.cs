@@ -64,7 +64,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             BelegPos_Save = 52,
             BelegPosition = 53,
             BelegPositionClear = 54,
-            BelegPositionLVSave = 55,
+            BelegPositionLVSave = VkBelegAfterSave, // 163: the Konsi factory's name of 070's list (save)
             BelegPositionLoadForTransform = 56,
             BelegPositionProxyAddArtikelposition = 301,
             BelegPositionProxyAddArtikelpositionCheckOnly = 58,
@@ -73,7 +73,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             BelegPositionRecalculate = 61,
             BelegPositionSetArtikelPost = 62,
             BelegPositionSetArtikelPostPKorr = 311,
-            BelegPositionStavSave = 64,
+            BelegPositionStavSave = EkBelegAfterSave, // 163: the Konsi factory's name of 070's list (save)
             BelegPositionToBelegProxyPositionContainer = 65,
             BelegPositionToBelegProxyPositionContainer_V2711 = 66,
             BelegPositionToDataContainer = 67,
@@ -155,7 +155,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             BelegpositionAfterTransform = 143,
             BelegpositionCopyValuesAKV = 144,
             BelegpositionCopyValuesAKVStatistik = 145,
-            BelegpositionLVInsert = 146,
+            BelegpositionLVInsert = VkBelegSaveConfirmation, // 163: the Konsi factory's name of 070's list (before save)
             BelegpositionProxyAfterChangeArtikelposition = 147,
             BelegpositionProxyAfterChangeArtikelpositionEK = 148,
             BelegpositionProxyAfterServiceCallPosPreisneuberechnung = 149,
@@ -168,7 +168,7 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             BelegpositionRecalculateEK = 156,
             BelegpositionRefreshArtikelpreis = 157,
             BelegpositionRefreshArtikelpreisEK = 158,
-            BelegpositionStavInsert = 159,
+            BelegpositionStavInsert = EkBelegSaveConfirmation, // 163: the Konsi factory's name of 070's list (before save)
             BelegpositionVorsystemCopyValuesAKV = 160,
             BelegpositionVorsystemCopyValuesAKVStatistik = 161,
             Belegposition_BelegProxyFromContainer = 162,
@@ -238,8 +238,8 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             LVBelegAfterTransform = 30,
             LagerbuchungAssistentProxyContainerToSeriennummer = 80,
             LagerbuchungAssistentProxySeriennummerToContainer = 228,
-            LagerjournalPositionDelete = 229,
-            LagerjournalPositionReferenzumwandlungDelete = 230,
+            LagerjournalPositionDelete = VkBelegAfterPreSave, // 163: the Konsi factory's name of 070's list (delete)
+            LagerjournalPositionReferenzumwandlungDelete = EkBelegAfterPreSave, // 163: the Konsi factory's name of 070's list (delete)
             Lieferanten_Angelegt = 231,
             LieferavisPositionCopyValuesAfter = 232,
             Lieferavis_Beleg_nach_Übernehmen = 233,
@@ -288,10 +288,10 @@ namespace Renlarex.OfficeLine.Shared.Customizing
             RVB_ChargenMHDErmittlung = 271,
             RechnungArtikelposition = 272,
             RechnungBelegsammel = 273,
-            ReferenzdiskriminierungPositionDelete = 274,
-            ReferenzdiskriminierungPositionReferenzumwandlungDelete = 275,
-            ReferenzdiskriminierungSelectBelegpositionen = 276,
-            ReferenzumwandlungSelectBelegposition = 277,
+            ReferenzdiskriminierungPositionDelete = VkBelegPositionBeforeSetArtikel, // 163: the Konsi factory's name of 070's list (position delete)
+            ReferenzdiskriminierungPositionReferenzumwandlungDelete = EkBelegPositionBeforeSetArtikel, // 163: the Konsi factory's name of 070's list (position delete)
+            ReferenzdiskriminierungSelectBelegpositionen = EkBestellungAfterSave, // 163: the Konsi factory's name of 070's list (position transform)
+            ReferenzumwandlungSelectBelegposition = VkBestellungAfterSave, // 163: the Konsi factory's name of 070's list (position transform)
             ReservierungsMengeMaterialjournalSaveBefore = 278,
             RueckmeldungDeleteBatchCommited = 279,
             RueckmeldungSaveBatch = 280,

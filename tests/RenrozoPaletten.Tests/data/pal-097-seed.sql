@@ -10,3 +10,15 @@ GO
 -- RNZ-40: delivery note 7001 (pal-ladungstraeger-seed.sql) delivers 2 EURO (cause 1 = delivery).
 INSERT INTO abaVKLadungstraeger (Mandant, BelId, Ladungstraeger, Verursacher, Anzahl, Artikelnummer, Typ, AnzahlFaktor, Berechnungsart) VALUES (1, 7001, 'EURO', 1, 2, 'LT-EURO', 0, 1, 0)
 GO
+-- RNZ-40 save: delivery notes VLS carry load carriers.
+ALTER TABLE ELBELORVKBelegarten ADD USER_MitLadungstraeger smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitLadungstraeger', 3, 'MitLadungstraeger', 255, -1, 0, 0, 0)
+GO
+UPDATE ELBELORVKBelegarten SET USER_MitLadungstraeger = -1 WHERE Kennzeichen = 'VLS'
+GO
+-- RNZ-40 service call: line 7101 of delivery note 7001 is an article line taken from bin 1.
+UPDATE ELBELORVKBelegePositionen SET Positionstyp = 1 WHERE Mandant = 1 AND BelPosID = 7101
+GO
+INSERT INTO ELBELORVKBelegePositionenLager (Mandant, BelPosID, PlatzID, Menge, MengeBasis) VALUES (1, 7101, 1, 40, 40)
+GO
