@@ -12,6 +12,14 @@ BEGIN
     SELECT @Tan = Tan FROM dalnoViaTan WHERE Mandant = @Mandant AND [Key] = @Key
 END
 GO
+-- Names of the tracking event types (TrackingEventType) and of their main/detail ids, read by 095's tracking list
+CREATE TABLE abaTrackingEventTyp (
+    TrackingEventTyp int NOT NULL PRIMARY KEY,
+    Bezeichnung varchar(255) NULL,
+    EventHauptIdBezeichnung varchar(255) NULL,
+    EventDetailiertIdBezeichnung varchar(255) NULL
+)
+GO
 -- One pallet event (create, picking, ...) with its cause; the pallet as it was goes to the abaTracking* tables.
 CREATE TABLE abaTrackingEvent (
     TrackingID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -271,7 +279,8 @@ CREATE TABLE abaTrackingPalettenLadungstraeger (
 GO
 -- Picked pallet positions: target position, source position, quantity (KommBelegManager).
 CREATE TABLE abaKommissionierungPalettenPos (
-    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    RecordId int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Datum datetime NULL DEFAULT (GETDATE()),
     Mandant smallint NOT NULL,
     Versandeinheit bigint NOT NULL,
     Belegjahr smallint NOT NULL,

@@ -3446,3 +3446,22 @@ CREATE TABLE ELBELORLagerassistentDaten (
     Timestamp varchar(255) NULL
 )
 GO
+-- 095 (the documents a shipping unit stands on): quantity kind and its decimals, position type and save state of the positions
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeArt smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD MengeVPNKS smallint NULL
+GO
+ALTER TABLE ELBELORVKBelegePositionen ADD SaveStatus smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD MengeArt smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD MengeBasisNKS smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD MengeEKNKS smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD PosType smallint NULL
+GO
+ALTER TABLE ELBELOREKBelegePositionen ADD SaveStatus smallint NULL
+GO
+ALTER TABLE ELBELORPpsRueckmeldungen ADD [Timestamp] rowversion NULL
+GO

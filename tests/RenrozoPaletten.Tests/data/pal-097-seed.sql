@@ -22,3 +22,13 @@ UPDATE ELBELORVKBelegePositionen SET Positionstyp = 1 WHERE Mandant = 1 AND BelP
 GO
 INSERT INTO ELBELORVKBelegePositionenLager (Mandant, BelPosID, PlatzID, Menge, MengeBasis) VALUES (1, 7101, 1, 40, 40)
 GO
+-- RNZ-43: the names of the stock tracking events.
+INSERT INTO abaTrackingEventTyp (TrackingEventTyp, Bezeichnung, EventHauptIdBezeichnung, EventDetailiertIdBezeichnung) VALUES (1, 'Lager', 'Lagerjob', 'Lagerbuchung')
+GO
+-- RNZ-49: delivery notes VLS capture shipping units.
+ALTER TABLE ELBELORVKBelegarten ADD USER_MitVersandeinheitenErfassung smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitVersandeinheitenErfassung', 3, 'MitVersandeinheitenErfassung', 255, -1, 0, 0, 0)
+GO
+UPDATE ELBELORVKBelegarten SET USER_MitVersandeinheitenErfassung = -1 WHERE Kennzeichen = 'VLS'
+GO

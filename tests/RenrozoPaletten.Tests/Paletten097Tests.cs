@@ -1,0 +1,84 @@
+using System;
+using System.IO;
+using belnetor.Sage100.Integration.Data;
+using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices;
+using belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper;
+using Renlarex.Core.Data;
+using Renlarex.OfficeLine.Wawi.BelegEngine;
+using Renlarex.OfficeLine.Wawi.Tools;
+using Renlarex.Shared.RealTimeData.Common;
+using Xunit;
+
+namespace RenrozoPaletten.Tests
+{
+    /// <summary>The shipping-unit screens, load-carrier capture, batch-change labels and pallet entry helpers of 097.</summary>
+    public class Paletten097Tests
+    {
+        private static readonly string[] Rtd = { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.dll" };
+
+        private static string NewFile(params string[] seeds)
+        {
+            var file = PalDatabase.NewFile();
+            foreach (var s in seeds) RenlarexHost.HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", s) });
+            return file;
+        }
+
+        // RNZ-43: the shipping-unit master screen's data service reads pallet 340123450000001014 with its carrier.
+        [Fact]
+        public void VersandeinheitDataService_GetItem()
+        {
+            var man = PalDatabase.Open(NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql"));
+            var ds = new VersandeinheitDataService();
+            ds.Initialize(man);
+            var result = ds.GetItem(new DataActionRequest { Key = "340123450000001014|2026" });
+            Assert.Equal(DataActionResultStatus.Ok, result.Status);
+            Assert.Equal(101, Convert.ToInt32(result.Data["PalID"]));
+            Assert.Equal("EURO", Convert.ToString(result.Data["Ladungstraeger"]));
+            Assert.NotEqual(DataActionResultStatus.Ok, ds.GetItem(new DataActionRequest { Key = "340123450000009999|2026" }).Status);
+        }
+
+        // RNZ-44: delivery notes VLS carry load carriers; the capture dialog opens on the document's carriers.
+        [Fact]
+        public void LadungstraegerErfassung_BelegartUndDialog()
+        {
+            var file = NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql");
+            var output = new StringWriter();
+            var old = Console.Out;
+            Console.SetOut(output);
+            try { Assert.Equal(0, PalDatabase.Run(file, Rtd, "macro", "BelegerfassungLadungstraegerMacroProcess", "_Method=ValidateBelegartMitLadungstraeger", "_Erfassungsart=4000", "_Kennzeichen=VLS", "_BelegartMitLadungstraeger=0")); }
+            finally { Console.SetOut(old); }
+            Assert.Contains("_BelegartMitLadungstraeger = -1", output.ToString());
+
+            var ds = new LadungstraegerErfassungDataService();
+            ds.Initialize(PalDatabase.Open(file));
+            var request = new DataServiceExecuteRequest { MethodName = "LadungstraegerErfassungOpenDialog", Data = new DataContainer() };
+            foreach (var p in new[] { "7001", "4000", "D10000", "{\"LtAuto\":[],\"LtLief\":[],\"LtRueck\":[]}", "VLS" })
+                request.NamedParameters.Add(new NamedParameter("PrimaryKeyValue" + (request.NamedParameters.Count + 1), p));
+            var response = ds.Execute(request);
+            Assert.Equal(DataActionResultStatus.Ok, response.Status);
+            Assert.Equal(7001, Convert.ToInt32(response.Data["BelID"]));
+        }
+
+        // RNZ-46: the batch-change label of pallet 340123450000001014 lists its batch C1 with nothing after it.
+        [Fact]
+        public void ChargenwechselEtikett_Zeilen()
+        {
+            var file = NewFile();
+            Assert.Equal(0, PalDatabase.Run(file, Rtd, "macro", "VersandeinheitenStammChargenwechselEtikettMacro", "_ConnID=1", "_Versandeinheit=340123450000001014", "_Belegjahr=2026"));
+            var man = PalDatabase.Open(file);
+            Assert.Equal("<keine>", man.MainDevice.ExecuteScalar<string>("select Charge2 from abaDruckChargenwechsel where Charge1 = 'C1' and Charge1Menge = 40", null));
+        }
+
+        // RNZ-49: delivery notes VLS capture shipping units; a document type without the field does not.
+        [Fact]
+        public void PalettenErfassung_Belegart()
+        {
+            var man = PalDatabase.Open(NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql"));
+            var beleg = new Beleg(man, Erfassungsart.Verkauf);
+            Assert.True(beleg.Load(7001));
+            Assert.True(PalettenErfassungsHelper.Validate(man, beleg));
+            man.MainDevice.Execute("update ELBELORVKBelegarten set USER_MitVersandeinheitenErfassung = 0");
+            Assert.False(PalettenErfassungsHelper.Validate(man, beleg));
+        }
+    }
+}
