@@ -69,4 +69,6 @@ Public Enum TrackingEventType As Int16
     ComGARRITIXLagerbuchung = Lager
     IntraMovement = Lager
     Reservation = Kommissionierung
+    ' the name the serial labels of a production order (141) give it
+    Manufacturing = Produktion
 End Enum

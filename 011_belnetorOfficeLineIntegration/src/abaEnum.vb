@@ -91,6 +91,11 @@ Public Class abaEnum
         abaFREIGABE_STATUS_SONDERFREIGABE = SONDERFREIGABE
         ''' <summary>Name of the MDE pallets (016).</summary>
         frei = FREIGEGEBEN
+        ''' <summary>Names of the serial numbers (141).</summary>
+        FA_FREI = FREIGEGEBEN
+        FA_GESPERRT = GESPERRT
+        FA_SONDERFREIGABE_AKTIV = SONDERFREIGABE
+        NichtGepreuft = UNBEPROBT
     End Enum
 
     ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name,
@@ -136,6 +141,11 @@ Public Class abaEnum
     Public Enum Lagenangaben
         AnzahlLagen = 0
         AnzahlIEKartonProLage = 1
+    End Enum
+
+    ''' <summary>How an article's serial numbers are kept (ELBELORArtikel.Nachweispflicht; 141): 0 = none.</summary>
+    Public Enum SERIENNUMMERN_ARTIKEL As Short
+        SN_NICHT_VER = 0
     End Enum
 
 End Class

@@ -23,6 +23,10 @@ Public Class abaEnum
         wawiChargen = SECURITY_APP_CHARGEN
         Paletten = SECURITY_APP_PALETTEN
         ChargenFreigaben = SECURITY_APP_CHARGEN
+        ' names of 141
+        RVB5_Seriennummern = SECURITY_APP_SERIENNUMMERN
+        RVB5_SeriennummernFreigabe = SECURITY_APP_SERIENNUMMERN
+        RVB5_Paletten = SECURITY_APP_PALETTEN
     End Enum
 
     Public Enum abaETIKETT_TYPEN As Short

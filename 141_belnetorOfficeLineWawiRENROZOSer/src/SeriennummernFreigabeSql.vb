@@ -180,6 +180,35 @@ ByVal freigabeStatus As abaFREIGABE_STATUS) As String
     End Function
 
     ''' <summary>
+    ''' The pallets holding the serial number on a position (Versandeinheit, Belegjahr), or their
+    ''' number (Anz) when count is set; with mitStatus only those whose FreigabeStatus is
+    ''' freigabeStatus. The values are filled in as in SeriennummernBaseClause.
+    ''' </summary>
+    Private Shared Function SeriennummerPalettenSelectIntern(ByVal man As Mandant, _
+         ByVal artikel As String, ByVal auspraegungId As Integer, _
+         ByVal seriennummer As String, ByVal count As Boolean, _
+         ByVal mitStatus As Boolean, ByVal freigabeStatus As abaFREIGABE_STATUS) As StringBuilder
+
+        Dim sql As New StringBuilder(If(count, "SELECT COUNT(*) AS Anz", "SELECT abaPaletten.Versandeinheit, abaPaletten.Belegjahr"))
+        sql.Append(" FROM abaPaletten WITH(ReadUncommitted) WHERE abaPaletten.Mandant = @Mandant AND EXISTS(")
+        sql.Append(" SELECT 1 FROM abaPalettenPos WITH(ReadUncommitted) INNER JOIN abaPalettenPosSerienNr WITH(ReadUncommitted)")
+        sql.Append(" ON abaPalettenPosSerienNr.Mandant = abaPalettenPos.Mandant AND abaPalettenPosSerienNr.Versandeinheit = abaPalettenPos.Versandeinheit")
+        sql.Append(" AND abaPalettenPosSerienNr.Belegjahr = abaPalettenPos.Belegjahr AND abaPalettenPosSerienNr.StID = abaPalettenPos.StID")
+        sql.Append(" WHERE abaPalettenPos.Mandant = abaPaletten.Mandant AND abaPalettenPos.Versandeinheit = abaPaletten.Versandeinheit")
+        sql.Append(" AND abaPalettenPos.Belegjahr = abaPaletten.Belegjahr AND abaPalettenPos.Artikelnummer = @Artikelnummer")
+        sql.Append(" AND abaPalettenPos.AuspraegungID = @AuspraegungID AND abaPalettenPosSerienNr.Seriennummer = @Seriennummer)")
+        If mitStatus Then sql.Append(" AND abaPaletten.FreigabeStatus = @FreigabeStatus")
+
+        Dim cmd As IGenericCommand = DirectCast(man.MainDevice, GenericDevice).GenericConnection.CreateSqlStringCommand(sql.ToString)
+        cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
+        cmd.AppendInParameter("Artikelnummer", GetType(String), artikel)
+        cmd.AppendInParameter("AuspraegungID", GetType(Integer), auspraegungId)
+        cmd.AppendInParameter("Seriennummer", GetType(String), seriennummer)
+        cmd.AppendInParameter("FreigabeStatus", GetType(Short), CShort(freigabeStatus))
+        Return New StringBuilder(cmd.DynamicSql)
+    End Function
+
+    ''' <summary>
     ''' Erzeugt den SELECT für die Paletten der Seriennummer mit genau diesem
     ''' Sperrgrund
     ''' </summary>

@@ -326,7 +326,7 @@ Public Class SeriennummernFunctions
 
 				While palettenReader.Read
 					cnt = 0
-					Belnetor.OfficeLine.Wawi.RVB.Chargen.ChargenFunctions.PaletteFreigeben(man, True, False, errors, CType(palettenReader.GetValue("Versandeinheit"), String), palettenReader.GetInt16("Belegjahr"), "", False, cnt)
+					Belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions.PaletteFreigeben(man, True, False, errors, CType(palettenReader.GetValue("Versandeinheit"), String), palettenReader.GetInt16("Belegjahr"), "", False, cnt)
 					cntUpd += cnt
 				End While
 				belnetor.OfficeLine.Integration.Tools.DisposeReader(palettenReader)

@@ -123,12 +123,12 @@ Friend Class frmSysInput
 
         ' The passed value is kept for Cancel. Without "KeyValue" the field starts empty.
         If ParameterBag.ExistParameter("KeyValue") = True Then
-            txtKey.Text = ToString(ParameterBag.ObjectValues.Item("KeyValue"))
-            _mvntOldValue = ToString(ParameterBag.ObjectValues.Item("KeyValue"))
+            txtKey.Text = ConversionHelper.ToString(ParameterBag.ObjectValues.Item("KeyValue"))
+            _mvntOldValue = ConversionHelper.ToString(ParameterBag.ObjectValues.Item("KeyValue"))
         End If
 
         If ParameterBag.ExistParameter("Status") = True Then
-            lblStatus.Text = ToString(ParameterBag.ObjectValues.Item("Status"))
+            lblStatus.Text = ConversionHelper.ToString(ParameterBag.ObjectValues.Item("Status"))
             lblStatus.Visible = True
         Else
             lblStatus.Visible = False
@@ -175,7 +175,7 @@ Friend Class frmSysInput
 
         anyVal = txtKey.Text
         If _leereEingabeZulaessig = False Then
-            If String.IsNullOrEmpty(ToString(anyVal)) = True Then
+            If String.IsNullOrEmpty(ConversionHelper.ToString(anyVal)) = True Then
                 Return False
             End If
         End If

@@ -225,6 +225,7 @@ CREATE TABLE ELBELORArtikel (
     LangtextRTF varchar(max) NULL,
     Herkunft smallint NULL,
     IstSkontierfaehig smallint NULL,
+    Seriennummernpflicht smallint NULL,
     USER_MdeMemo varchar(max) NULL,
     USER_EANHandelseinheit varchar(255) NULL,
     USER_EANPalette varchar(255) NULL,

@@ -5,14 +5,14 @@ Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>A company database with the schema and data\vrnzc-seed.sql, made once and copied for each test.</summary>
+''' <summary>A company database with the schema and every data\*.sql in name order, made once and copied for each test.</summary>
 Public Module TestDatabase
 
     Private ReadOnly Template As New Lazy(Of String)(
         Function()
             Dim file = Path.Combine(Path.GetTempPath(), "vrnzc-template-" & Guid.NewGuid().ToString("N") & ".db")
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser)
-            HostSession.Seed(file, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "vrnzc-seed.sql")})
+            HostSession.Seed(file, Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), "*.sql").OrderBy(Function(f) f, StringComparer.Ordinal).ToArray())
             Return file
         End Function)
 
@@ -42,7 +42,12 @@ Public Module TestDatabase
     ''' <summary>The host runner on the file with 018's handler GARRITIXHandler as the one customized for the lists fired.</summary>
     Public Function RunHost(file As String, ParamArray command As String()) As Integer
         Dim plugin = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.dll")
-        Return RenlarexHost.Program.Main({"--db", file, "--plugin", plugin, "--handler", "GARRITIXHandler"}.Concat(command).ToArray())
+        Try
+            Return RenlarexHost.Program.Main({"--db", file, "--plugin", plugin, "--handler", "GARRITIXHandler"}.Concat(command).ToArray())
+        Finally
+            ' the handler stays registered for the process otherwise (later saves in other tests would fire it)
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+        End Try
     End Function
 
 End Module

@@ -60,6 +60,10 @@ namespace Renlarex.OfficeLine.Engine
         TypeInt = Number,
         TypeMoney = Price,
         TypeDate = Dates,
-        TypeText = Text
+        TypeText = Text,
+        // names of the serial numbers (141)
+        YesNo = Flag,
+        Integer16 = SmallNumber,
+        Integer32 = Number
     }
 }
