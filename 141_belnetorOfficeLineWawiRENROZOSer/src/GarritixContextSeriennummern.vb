@@ -2,7 +2,7 @@ Imports Renlarex.OfficeLine.Engine
 
 ''' <summary>
 ''' The context of the serial number customizing lists (abaSeriennummernGarritixHelper): the serial
-''' number being created or saved, and what the customizing hands back (number, Cancel, errors).
+''' number being created or saved, and what the customizing hands back (number, Cancel of the base context, errors).
 ''' The serial counterpart of 173's GarritixContextChargen.
 ''' </summary>
 Public Class GarritixContextSeriennummern
@@ -47,8 +47,6 @@ Public Class GarritixContextSeriennummern
             _errors = value
         End Set
     End Property
-
-    Public Property Cancel() As Boolean
 
     Public Property NoRecalc() As Boolean
 
