@@ -69,4 +69,7 @@ Public Enum TrackingEventType As Int16
     ComGARRITIXLagerbuchung = Lager
     IntraMovement = Lager
     Reservation = Kommissionierung
+    ' names of the pallet processing (151): the production order's total feedback, the stock booking of its pallets
+    ProdAuftrag = Produktion
+    LagerBew = Lager
 End Enum

@@ -91,6 +91,10 @@ Public Class abaEnum
         abaFREIGABE_STATUS_SONDERFREIGABE = SONDERFREIGABE
         ''' <summary>Name of the MDE pallets (016).</summary>
         frei = FREIGEGEBEN
+        ''' <summary>Names of the pallet label job (151): no company default, release pending (stays distinct from
+        ''' FREIGEGEBEN, the job switches on both).</summary>
+        Undef = UNBEKANNT
+        FreigabeAusstehend = UNBEPROBT
     End Enum
 
     ''' <summary>Customizing lists the pallet and batch modules fire by name (the member name is the list name,
@@ -113,6 +117,11 @@ Public Class abaEnum
         RueckverfolgbarkeitAfterSavePalettenManager = 287
         RueckverfolgbarkeitBeforeDirectExecuteBeleg = 288
         RueckverfolgbarkeitBeforeSaveBelege = 289
+        ' names of 151 (applicator import before/per pallet/after, scanned pallets of a production order)
+        Applikator_Import_Paletten_vor = 10
+        Applikator_Import_Paletten = 11
+        Applikator_Import_Paletten_nach = 12
+        RueckverfolgbarkeitScanTorsten4 = 13
     End Enum
 
     ''' <summary>Which weight of a pallet a value is.</summary>

@@ -187,6 +187,8 @@ Public Class PalettenEnum
         aoPalVerringerBestand = Abgang
         Verbraucht = Abgang
         BistLif = Abgang
+        ' name of 151: the pallets consumed by a production order's feedback
+        Verbrauch = Abgang
     End Enum
 
     ''' <summary>Whether a booking checks that the pallet is in stock (abaPalBehaviour.PruefPalInBest; values as 026's PalettenBestandCheck).</summary>
@@ -216,6 +218,8 @@ Public Class PalettenEnum
         Lage = Lagentrenner
         Lagentrennerzeile = Lagentrenner
         Beleg = 2
+        ' name of 151 (label job's carrier rows): the layer separator
+        Zwischentraeger = Lagentrenner
     End Enum
 
     ''' <summary>How the number of load carriers is worked out (values as 026's LadungstraegerBerechnungsart).</summary>
@@ -228,6 +232,10 @@ Public Class PalettenEnum
         ' names of 019: every X layers (a new separator starts with factor 1), and the cleared carrier's unset mode
         JedeX = AnzahlProLage
         NotSet = -1
+        ' names of 151: the carrier counted per pallet, the separators per layer (also those added by code)
+        Ladungstraeger = AnzahlProPalette
+        Lagentrenner = AnzahlProLage
+        HoheitLeer = AnzahlProLage
     End Enum
 
     ''' <summary>Who caused a load carrier movement.</summary>

@@ -590,7 +590,7 @@ Public Class ApplicatorJob
                 ' is marked failed but the pallet is kept, and the row is not selected again.
                 Try
                     For Each Seriennummer As Integration.Seriennummer In sn
-                        Dim eintragItem = New SeriennummernItem(man, Seriennummer, AuspraegungID)
+                        Dim eintragItem = New SeriennummernItem(man, Seriennummer.Artikelnummer, AuspraegungID, Seriennummer.Seriennummer)
                         SeriennummernItemDataProvider.Save(man, eintragItem)
                     Next
                 Catch ex As Exception

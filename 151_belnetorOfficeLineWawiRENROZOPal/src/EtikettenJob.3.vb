@@ -207,6 +207,48 @@ Partial Public Class EtikettenJob
 	End Sub
 
 	''' <summary>
+	''' Sets the job's quantity from a quantity given in the kind mengeart (0 base, 1 sales, 2 packing, 3 stock, -1 the
+	''' trade unit's own factor) as base quantity, then recalculates the other quantities.
+	''' </summary>
+	Public Sub SetMenge(ByVal menge As Decimal, ByVal mengeart As Short)
+		Dim umrechnung As Decimal = 1
+		Select Case mengeart
+			Case 1
+				umrechnung = MengeVkUmrechnung
+			Case 2
+				umrechnung = MengeVkUmrechnung * MengeVpUmrechnung
+			Case 3
+				umrechnung = MengeLagerUmrechnung
+			Case -1
+				umrechnung = MengeHandelseinheitUmrechnung
+		End Select
+		_mengeBasis = ArtikelMengen.Transform(menge, umrechnung, True, _mengeBasisNks, 0)
+		Recalc()
+	End Sub
+
+	''' <summary>
+	''' Sets the target quantity in the unit of the host's quantity kind and its base quantity.
+	''' </summary>
+	Private Sub SetSollmenge(ByVal menge As Decimal, ByVal mengenart As ArtikelMengenart)
+		Select Case mengenart
+			Case ArtikelMengenart.MengeVerkaufsumrechnung
+				_sollmengeArt = 1
+				_sollmengeEinheit = _mengeVkEinheit
+			Case ArtikelMengenart.MengeVerpackungsumrechnung
+				_sollmengeArt = 2
+				_sollmengeEinheit = _mengeVpEinheit
+			Case ArtikelMengenart.MengeLagerUmrechnung
+				_sollmengeArt = 3
+				_sollmengeEinheit = _mengeLagerEinheit
+			Case Else
+				_sollmengeArt = 0
+				_sollmengeEinheit = _mengeBasisEinheit
+		End Select
+		_sollmenge = menge
+		RefreshSollmengen()
+	End Sub
+
+	''' <summary>
 	''' Converts the target quantity from its own unit into base. RefreshSollmengen2 goes the other
 	''' way. Any other kind leaves the value unchanged.
 	''' </summary>

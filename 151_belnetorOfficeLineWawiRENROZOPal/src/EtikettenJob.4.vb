@@ -258,6 +258,23 @@ Partial Public Class EtikettenJob
     End Function
 
     ''' <summary>
+    ''' Starts the job for an article in the given assist mode: document, position and stock position it belongs to
+    ''' (each may be Nothing), the article with its label configuration, and the recipient from the document.
+    ''' </summary>
+    Private Sub InitJobForAdmin(ByVal artikel As String, ByVal auspraegungId As Integer,
+                                ByVal adminMode As EtikettenEnum.PAL_ETI_ASSIST_MODES,
+                                ByVal beleg As Beleg, ByVal pos As BelegPosition, ByVal lagerPos As LagerPosition)
+        AdminModeTmp = adminMode
+        _beleg = beleg
+        _pos = pos
+        _lagerPos = lagerPos
+        If Not SetArtikel(artikel, auspraegungId) Then
+            Throw New OfficeLineException(Errors.GetDescriptionSummary())
+        End If
+        InitBelegEmpfaenger()
+    End Sub
+
+    ''' <summary>
     ''' With vk False, the texts are copied from the document position only, and nothing changes
     ''' when _pos is Nothing. With vk True, article texts are read for the customer and
     ''' language, and ReferenzArtikelnummer is always overwritten, even when the lookup returns

@@ -123,7 +123,7 @@ Partial Public Class EtikettenJob
         NveNummernkreis = _config.NVENummernkreis
         MehrprodZulaessig = _config.MehrproduktionZulaessig
 
-        Me.SetLadungstraeger(_config.Ladungstraeger)
+        Me.SetLadungstraeger(DirectCast(_config.Ladungstraeger, Ladungstraeger))
 
         ' Cleared before refilling, so repeated refreshes do not add the layer separators
         ' twice.
@@ -280,7 +280,7 @@ Partial Public Class EtikettenJob
         strSql = "UPDATE abaPalEtiApplikator SET IstBeendet = -1"
 
         Dim strWhere As String
-        strWhere = "(MaschinenNr = " & Renlarex.Core.Tools.SqlStrings.ToSqlString(_config.Arbeitsplatz) & ")"
+        strWhere = "(MaschinenNr = " & Renlarex.Core.Tools.SqlStrings.ToSqlString(Arbeitsplatz) & ")"
 
         strSql = strSql & " WHERE " & strWhere
         _man.MainDevice.GenericConnection.ExecuteNonQuery(strSql)

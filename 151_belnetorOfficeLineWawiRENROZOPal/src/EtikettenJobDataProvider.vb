@@ -551,6 +551,18 @@ Partial Public Class EtikettenJobDataProvider
 
   End Sub
 
+  ''' <summary>
+  ''' The parameters of EtikettenJobLadungstraegerSqlInsertCommandTemplate for one carrier or separator row of the job.
+  ''' </summary>
+  Private Shared Sub EtikettenJobLadungstraegerFillCommand(man As Mandant, job As EtikettenJob, lt As Ladungstraeger, command As IGenericCommand)
+    command.AppendInParameter("Mandant", GetType(Int16), man.Id)
+    command.AppendInParameter("PalettenJob", GetType(Int32), job.JobId)
+    command.AppendInParameter("Ladungstraeger", GetType(String), lt.Kennzeichen)
+    command.AppendInParameter("Typ", GetType(Int16), CShort(lt.Typ))
+    command.AppendInParameter("AnzahlFaktor", GetType(Int32), lt.AnzahlFaktor)
+    command.AppendInParameter("Berechnungsart", GetType(Int16), CShort(lt.Berechnungsart))
+  End Sub
+
   Private Shared Sub SaveOld(man As Mandant, job As EtikettenJob)
     Dim rst As IGenericRecordset = Nothing
     Try
@@ -594,12 +606,12 @@ Partial Public Class EtikettenJobDataProvider
         .Periode = reader.GetInt32("Periode")
 
         'Artikel
-        .Artikelnummer = reader.GetString("Artikelnummer")
-        .AuspraegungId = reader.GetInt32("AuspraegungID")
+        ._artikelnummer = reader.GetString("Artikelnummer")
+        ._auspraegungId = reader.GetInt32("AuspraegungID")
         .Bezeichnung1 = reader.GetString("Bezeichnung1")
         .Bezeichnung2 = reader.GetString("Bezeichnung2")
-        .Chargenpflicht = reader.GetInt16("Chargenpflicht")
-        .Nachweispflicht = reader.GetInt16("Nachweispflicht")
+        ._chargenpflicht = reader.GetInt16("Chargenpflicht")
+        ._nachweispflicht = reader.GetInt16("Nachweispflicht")
         .ReferenzArtikelnummer = reader.GetString("ReferenzArtikelnummer")
         .EANHandelseinheitIndustrie = reader.GetString("EANHandelseinheitIndustrie")
         .EANHandelseinheit = reader.GetString("EANHandelseinheit")
@@ -608,39 +620,39 @@ Partial Public Class EtikettenJobDataProvider
         .AnzahlLagen = reader.GetInt32("AnzahlLagen")
 
         'Mengeneinheiten
-        .MengeBasisEinheit = reader.GetString("MengeBasisEinheit")
-        .MengeBasisNks = reader.GetInt16("MengeBasisNKS")
-        .MengeLagerUmrechnung = reader.GetDecimal("MengeLagerUmrechnung")
-        .MengeLagerEinheit = reader.GetString("MengeLagerEinheit")
-        .MengeLagerNks = reader.GetInt16("MengeLagerNKS")
-        .MengeVkUmrechnung = reader.GetDecimal("MengeVKUmrechnung")
-        .MengeVkEinheit = reader.GetString("MengeVKEinheit")
-        .MengeVkNks = reader.GetInt16("MengeVKNKS")
-        .MengeVpUmrechnung = reader.GetDecimal("MengeVPUmrechnung")
-        .MengeVpEinheit = reader.GetString("MengeVPEinheit")
-        .MengeVpNks = reader.GetInt16("MengeVPNKS")
-        .MengeHandelseinheitUmrechnung = reader.GetDecimal("MengeHandelseinheitUmrechnung")
-        .MengeVerbrauchereinheitUmrechnung = reader.GetDouble("MengeVerbrauchereinheitUmrechnung")
-        .MengeVerbrauchereinheitenJeHandelseinheit = reader.GetDecimal("MengeVerbrauchereinheitenJeHandelseinheit")
+        ._mengeBasisEinheit = reader.GetString("MengeBasisEinheit")
+        ._mengeBasisNks = reader.GetInt16("MengeBasisNKS")
+        ._mengeLagerUmrechnung = reader.GetDecimal("MengeLagerUmrechnung")
+        ._mengeLagerEinheit = reader.GetString("MengeLagerEinheit")
+        ._mengeLagerNks = reader.GetInt16("MengeLagerNKS")
+        ._mengeVkUmrechnung = reader.GetDecimal("MengeVKUmrechnung")
+        ._mengeVkEinheit = reader.GetString("MengeVKEinheit")
+        ._mengeVkNks = reader.GetInt16("MengeVKNKS")
+        ._mengeVpUmrechnung = reader.GetDecimal("MengeVPUmrechnung")
+        ._mengeVpEinheit = reader.GetString("MengeVPEinheit")
+        ._mengeVpNks = reader.GetInt16("MengeVPNKS")
+        ._mengeHandelseinheitUmrechnung = reader.GetDecimal("MengeHandelseinheitUmrechnung")
+        ._mengeVerbrauchereinheitUmrechnung = reader.GetDouble("MengeVerbrauchereinheitUmrechnung")
+        ._mengeVerbrauchereinheitenJeHandelseinheit = reader.GetDecimal("MengeVerbrauchereinheitenJeHandelseinheit")
 
         'Sollmenge
-        .Sollmenge = reader.GetDecimal("Sollmenge")
-        .SollmengeBasis = reader.GetDecimal("SollmengeBasis")
-        .SollmengeEinheit = reader.GetString("SollmengeEinheit")
-        .SollmengeArt = reader.GetInt16("SollmengeArt")
+        ._sollmenge = reader.GetDecimal("Sollmenge")
+        ._sollmengeBasis = reader.GetDecimal("SollmengeBasis")
+        ._sollmengeEinheit = reader.GetString("SollmengeEinheit")
+        ._sollmengeArt = reader.GetInt16("SollmengeArt")
 
         'AnzahlHE
-        .Menge = reader.GetDecimal("Menge")
-        .MengeBasis = reader.GetDecimal("MengeBasis")
+        ._menge = reader.GetDecimal("Menge")
+        ._mengeBasis = reader.GetDecimal("MengeBasis")
         ' A NULL column becomes -1 here, and EtikettenJobFillCommand turns -1 back into NULL.
         ' This keeps a load followed by a save from changing the column, so -1 must not be used
         ' as a real quantity type.
         If reader.IsDBNull("MengeartHandelseinheit") Then _
-          .MengeartHandelseinheit = -1 Else _
-          .MengeartHandelseinheit = reader.GetInt16("MengeartHandelseinheit")
+          ._mengeartHandelseinheit = -1 Else _
+          ._mengeartHandelseinheit = reader.GetInt16("MengeartHandelseinheit")
         If reader.IsDBNull("MengeartVerbrauchereinheit") Then _
-          .MengeartVerbrauchereinheit = -1 Else _
-          .MengeartVerbrauchereinheit = reader.GetInt16("MengeartVerbrauchereinheit")
+          ._mengeartVerbrauchereinheit = -1 Else _
+          ._mengeartVerbrauchereinheit = reader.GetInt16("MengeartVerbrauchereinheit")
         .Mengeneinheit = reader.GetString("Mengeneinheit")
         .Mengeart = reader.GetInt16("Mengeart")
         'Palettenmengen

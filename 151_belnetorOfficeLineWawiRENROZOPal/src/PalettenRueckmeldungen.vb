@@ -1149,7 +1149,7 @@ Public Class PalettenRueckmeldungen
                 oLagerPos.SeriennummernEintraege = oPalRrm.SerienNr
 
                 oRueckmeldung.MandantenJahr = BasicFunctions.ManJahr
-                oRueckmeldung.Save(False, True)
+                oRueckmeldung.Save(False, True, False)
 
                 oPalRrm.lRueckmeldungID = oRueckmeldung.RueckmeldungsHandle
 
@@ -1437,7 +1437,7 @@ Public Class PalettenRueckmeldungen
 
         oRueckmeldung.MandantenJahr = BasicFunctions.ManJahr
 
-        If oRueckmeldung.Save(True, True) Then
+        If oRueckmeldung.Save(True, True, False) Then
 
             processRueckmeldung = oRueckmeldung.RueckmeldungsHandle
             If oRueckmeldung.Errors.NumberOfErrors > 0 Then

@@ -1124,8 +1124,8 @@ Public Class VerarbeitenManager
                                 ' The material quantity is the reported quantity times the
                                 ' quantity per position, rounded to the stock decimals. E.g.
                                 ' IstMenge 40, Menge 0.25 and dez 2 give 10.00.
-                                rm.Menge = Renlarex.Core.Tools.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
-                                laposi.Menge = Renlarex.Core.Tools.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
+                                rm.Menge = Renlarex.OfficeLine.Shared.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
+                                laposi.Menge = Renlarex.OfficeLine.Shared.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
                                 laposi.MengeBasis = ArtikelMengen.Transform(laposi.Menge, EM, True, dez, 0)
 
                                 laposi.ChargenCollection = New ChargenEintragCollection
@@ -1333,8 +1333,8 @@ Public Class VerarbeitenManager
                                     EM = 1
                                 End If
 
-                                rm.Menge = Renlarex.Core.Tools.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
-                                laposi.Menge = Renlarex.Core.Tools.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
+                                rm.Menge = Renlarex.OfficeLine.Shared.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
+                                laposi.Menge = Renlarex.OfficeLine.Shared.Mathematic.Round(gesamtFertigmeldung.IstMenge * fapos.Menge, dez)
                                 laposi.MengeBasis = ArtikelMengen.Transform(laposi.Menge, EM, True, dez, 0)
 
                                 laposi.ChargenCollection = New ChargenEintragCollection

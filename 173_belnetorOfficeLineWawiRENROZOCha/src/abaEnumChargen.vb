@@ -18,6 +18,9 @@ Namespace Global.belnetor.OfficeLine.Wawi.RENROZO.Basic
             kauf = 9
             Platzhalter = 10
             Betriebsmittel = 11
+            ' names of the pallet label job (151): material batch as finished batch, the default before the article's rule is read
+            ChargennummerAlsChargennummer = 12
+            ChargennummernRegelnPflicht = 13
         End Enum
 
         Public Enum ChargennummerDatum

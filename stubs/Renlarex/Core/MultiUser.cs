@@ -33,7 +33,9 @@ namespace Renlarex.Core.MultiUser
         // the name the batch XML jobs (051) use
         Standard = Lock,
         // the name of the pallet jobs (151, LockSemaphore's default): a lock held until it is released
-        longterm = Lock
+        longterm = Lock,
+        // the name of the applicator import (151): exclusive for the run
+        SharedExclusiveTransaction = Exclusive
     }
 
     public class Semaphore : IDisposable

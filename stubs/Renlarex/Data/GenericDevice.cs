@@ -257,6 +257,8 @@ namespace Renlarex.OfficeLine.Data
 
         public IGenericReader ExecuteReader(string sql) => new GenericReader(NewCommand(sql).ExecuteReader());
         public IGenericReader ExecuteReader(string sql, GenericReaderBehaviour behaviour) => ExecuteReader(sql);
+        /// <summary>The form 151 calls (a flag after the statement); reads as ExecuteReader(sql).</summary>
+        public IGenericReader ExecuteReader(string sql, bool useTransaction) => ExecuteReader(sql);
         public IGenericReader ExecuteReader(IGenericCommand cmd) => new GenericReader(cmd.DbCommand.ExecuteReader());
         public IGenericReader ExecuteReader(IGenericCommand cmd, GenericReaderBehaviour behaviour) => ExecuteReader(cmd);
 

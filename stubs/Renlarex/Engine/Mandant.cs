@@ -281,6 +281,8 @@ namespace Renlarex.OfficeLine.Engine
         public bool Nullable { get; }
         public string DefaultValue { get; }
         public object Value { get; set; }
+        /// <summary>A copy of the field with its value (151 adds it to another collection).</summary>
+        public UserDefinedField Clone() => new UserDefinedField(Name, Caption, Size, Readonly, FieldType, Nullable, DefaultValue) { Value = Value };
     }
 
     public class UserDefinedFieldCollection : List<UserDefinedField>

@@ -99,6 +99,19 @@ namespace Renlarex.Core.Tools
             return v == null ? 0 : ConversionHelper.ToInt32(v);
         }
 
+        /// <summary>The value, or <paramref name="defaultValue"/> without a row (151).</summary>
+        public int GetInt32(int id, int defaultValue)
+        {
+            var v = _manager.GetValue(id);
+            return v == null ? defaultValue : ConversionHelper.ToInt32(v);
+        }
+
+        public string GetString(int id, string defaultValue)
+        {
+            var v = _manager.GetValue(id);
+            return v == null ? defaultValue : ConversionHelper.ToString(v);
+        }
+
         // values set in this session win over the stored ones
         private readonly System.Collections.Generic.Dictionary<int, short> _set = new System.Collections.Generic.Dictionary<int, short>();
 

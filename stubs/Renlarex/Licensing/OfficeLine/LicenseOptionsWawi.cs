@@ -22,6 +22,9 @@ namespace Renlarex.Licensing.OfficeLine
         /// <summary>Article variant module (019).</summary>
         VarianteModul = 2097152,
         /// <summary>Pallet module with storage places (019).</summary>
-        AbaceutsPaletten = 4194304
+        AbaceutsPaletten = 4194304,
+        /// <summary>Production variants and extended unit conversions (151).</summary>
+        VarianteProduktion = 8388608,
+        ErweiterteKonversionen = 16777216
     }
 }

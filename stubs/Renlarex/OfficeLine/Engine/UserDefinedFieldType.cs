@@ -60,6 +60,12 @@ namespace Renlarex.OfficeLine.Engine
         TypeInt = Number,
         TypeMoney = Price,
         TypeDate = Dates,
-        TypeText = Text
+        TypeText = Text,
+        // names of the pallet label jobs (151)
+        Bool = Flag,
+        Enum = SmallNumber,
+        Option = SmallNumber,
+        Long = Number,
+        Double = Price
     }
 }

@@ -26,6 +26,8 @@ namespace Renlarex.OfficeLine.Engine
         public string FormatBelegnummerEK(short belegjahr, int belegnummer) => FormatBelegnummer(ref belegjahr, ref belegnummer);
 
         public string GetArtikelVariantenText(int auspraegungId) => GetArtikelVariantenText(auspraegungId, default(ArtikelVariantenTextType), null);
+        /// <summary>The form the pallet label jobs (151) call, with a language: the variant's display text (the stand-in holds one language).</summary>
+        public string GetArtikelVariantenText(int auspraegungId, bool mitBezeichnung, string trennzeichen, string sprache) => GetArtikelVariantenText(auspraegungId);
 
         /// <summary>The display text of a variant (ELBELORVariantenAnzeigeTexte.AuspraegungText); empty when there is none.</summary>
         public string GetArtikelVariantenText(int auspraegungId, ArtikelVariantenTextType textType, string artikelnummer)

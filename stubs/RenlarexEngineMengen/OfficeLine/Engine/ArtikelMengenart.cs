@@ -62,6 +62,11 @@ namespace Renlarex.OfficeLine.Engine
         // name of 021 (internal production orders): the unit a production order counts in, its stock unit
         OF = LagerMengeneinheit,
         // name of 181: the quantity of a stock position as booked, in the stock unit
-        Realmenge = LagerMengeneinheit
+        Realmenge = LagerMengeneinheit,
+        // names of the pallet label job (151): the unit a production order's target quantity is counted in
+        MengeBasis = Basismengeneinheit,
+        MengeLagerUmrechnung = LagerMengeneinheit,
+        MengeVerkaufsumrechnung = VerpackungsMengeneinheit,
+        MengeVerpackungsumrechnung = VerpackungsMengeneinheitVK
     }
 }

@@ -13,5 +13,12 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 .Replace("{Artikelnummer}", artikelnummer).Replace("{Bezeichnung1}", bezeichnung1).Replace("{Position}", positionsnummer)
                 .Replace("{Belegnummer}", beleg?.BelegnummerFormatiert).Replace("{Belegdatum}", beleg?.Belegdatum.ToShortDateString());
         }
+
+        /// <summary>The article's texts in a customer's language (151). The stand-in holds no translated article texts,
+        /// so the master texts passed in stay as they are.</summary>
+        public static void GetArtikeltexte(Mandant man, string artikelnummer, int auspraegungId, string kunde, string sprache,
+            ref string bezeichnung1, ref string bezeichnung2, ref string dimensionstext, ref string langtext)
+        {
+        }
     }
 }

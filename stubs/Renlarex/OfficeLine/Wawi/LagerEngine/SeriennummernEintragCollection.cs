@@ -7,5 +7,8 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
     public class SeriennummernEintragCollection : List<SeriennummernEintrag>
     {
         public void Add(SeriennummernEintrag item, string key) => Add(item);
+
+        /// <summary>The entry of the serial number; null when it is not held.</summary>
+        public SeriennummernEintrag GetSerienNr(string seriennummer) => Find(s => string.Equals(s.Seriennummer, seriennummer, System.StringComparison.OrdinalIgnoreCase));
     }
 }

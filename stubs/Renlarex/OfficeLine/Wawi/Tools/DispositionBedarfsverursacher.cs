@@ -26,6 +26,10 @@ namespace Renlarex.OfficeLine.Wawi.Tools
         BestellungErp = Kundenauftragposition,
         PPSAuftrag = FertigungsauftragPosition,
         // name of 078 (an online production order without a cause)
-        Leer = None
+        Leer = None,
+        // names of 151 (pallet label job of a production order): the production order's own default, and an order
+        // that may stand for a customer order
+        ProduktionsAuftrag = FertigungsauftragPosition,
+        z_Fa_kann_KVR_sein = 5
     }
 }
