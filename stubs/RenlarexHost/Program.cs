@@ -583,7 +583,7 @@ namespace RenlarexHost
             if (o is IEnumerable e) return "[" + string.Join(", ", e.Cast<object>().Select(Show)) + "]";
             if (o.GetType().IsClass && (o.GetType().Namespace?.StartsWith("belnetor", StringComparison.Ordinal) == true || o is Renlarex.OfficeLine.Data.Entities.EntityItem))
                 return o.GetType().Name + " {" + string.Join(", ", o.GetType().GetProperties().Where(p => p.GetIndexParameters().Length == 0 && (p.PropertyType.IsValueType || p.PropertyType == typeof(string)))
-                                                                 .Select(p => p.Name + "=" + Show(p.GetValue(o)))
+                                                                 .Select(p => { try { return p.Name + "=" + Show(p.GetValue(o)); } catch (Exception e) { return p.Name + "=(" + (e.InnerException ?? e).GetType().Name + ")"; } })
                                                                  .Concat(o.GetType().GetFields().Where(f => f.FieldType.IsValueType || typeof(IEnumerable).IsAssignableFrom(f.FieldType))
                                                                  .Select(f => f.Name + "=" + Show(f.GetValue(o))))) + "}";
             return System.Convert.ToString(o, CultureInfo.InvariantCulture);

@@ -106,6 +106,7 @@ namespace SqlServerStandIn
             code = RewriteDateDiffDays(code);
             code = RewriteConvert(code);
             code = RewriteCast(code);
+            code = RewriteOuterApply(code);
             code = MoveTop(code);
             code = RewriteSelectAliases(code);
             code = RewriteForXmlPath(code);
@@ -490,6 +491,51 @@ namespace SqlServerStandIn
         private static bool IsIdentChar(char c) => char.IsLetterOrDigit(c) || c == '_' || c == '@' || c == '#' || c == ']';
 
         /// <summary>SELECT TOP n … becomes SELECT … LIMIT n, the LIMIT placed at the end of that (sub)query.</summary>
+        private static readonly Regex OuterApply = new Regex(@"\bOUTER\s+APPLY\s*\(", Opt);
+
+        /// <summary>OUTER APPLY (SELECT [TOP n] a.x, b.y AS z FROM … ) AS T (SQLite has no APPLY): the clause is dropped and each
+        /// T.x / T.z becomes the correlated subquery (SELECT [TOP n] a.x FROM …), null where it finds no row, as the outer apply.</summary>
+        private static string RewriteOuterApply(string code)
+        {
+            while (true)
+            {
+                var m = OuterApply.Match(code);
+                if (!m.Success) return code;
+                int open = m.Index + m.Length - 1, depth = 0, close = open;
+                for (; close < code.Length; close++)
+                {
+                    if (code[close] == '(') depth++;
+                    else if (code[close] == ')' && --depth == 0) break;
+                }
+                var inner = code.Substring(open + 1, close - open - 1);
+                var alias = Regex.Match(code.Substring(close + 1), @"^\s*(?:AS\s+)?\[?(\w+)\]?", Opt);
+                var head = Regex.Match(inner, @"^\s*SELECT\s+(TOP\s+\(?\d+\)?\s+)?", Opt);
+                int from = TopLevelWord(inner, head.Length, "FROM");
+                if (!alias.Success || !head.Success || from < 0) return code;
+                var rest = inner.Substring(from);
+                var columns = new List<KeyValuePair<string, string>>();
+                int start = head.Length; depth = 0;
+                for (int i = head.Length; i <= from; i++)
+                {
+                    if (i < from && inner[i] == '(') depth++;
+                    else if (i < from && inner[i] == ')') depth--;
+                    else if (i == from || (inner[i] == ',' && depth == 0))
+                    {
+                        var item = inner.Substring(start, i - start).Trim();
+                        var named = Regex.Match(item, @"^(.*?)\s+(?:AS\s+)?\[?(\w+)\]?$", Opt | RegexOptions.Singleline);
+                        var expr = named.Success ? named.Groups[1].Value : item;
+                        var name = named.Success ? named.Groups[2].Value : item.Substring(item.LastIndexOf('.') + 1).Trim('[', ']');
+                        columns.Add(new KeyValuePair<string, string>(name, expr));
+                        start = i + 1;
+                    }
+                }
+                code = code.Substring(0, m.Index) + code.Substring(close + 1 + alias.Length);
+                foreach (var c in columns)
+                    code = Regex.Replace(code, @"\b" + Regex.Escape(alias.Groups[1].Value) + @"\.\[?" + Regex.Escape(c.Key) + @"\]?(?!\w)",
+                                         "(SELECT " + head.Groups[1].Value + c.Value + " " + rest + ")", Opt);
+            }
+        }
+
         private static string MoveTop(string code)
         {
             while (true)
