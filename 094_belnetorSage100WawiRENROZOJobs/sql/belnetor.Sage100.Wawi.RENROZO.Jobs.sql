@@ -19,7 +19,16 @@ CREATE TABLE abaPalEtiApplikatorPaletten (
     IstAenderungImportiert smallint NOT NULL DEFAULT 0,
     IstFehler smallint NOT NULL DEFAULT 0,
     Meldungen varchar(4000) NULL,
-    IgnoreDruck smallint NOT NULL DEFAULT 0
+    IgnoreDruck smallint NOT NULL DEFAULT 0,
+    -- further columns the VB applicator import (151) reads: the pallet's batch, its running number in the order, the
+    -- layer separator and packing scheme, the consumer units
+    Charge varchar(255) NULL,
+    Verfallsdatum datetime NULL,
+    LfdNummerInFA varchar(255) NULL,
+    Lagentrenner varchar(255) NULL,
+    MengeVerbrauchereinheiten decimal(21,8) NULL,
+    AnzahlIEKartonProLage int NULL,
+    AnzahlLagen int NULL
 )
 GO
 CREATE TABLE abaPalEtiApplikatorPalChargen (
@@ -27,6 +36,10 @@ CREATE TABLE abaPalEtiApplikatorPalChargen (
     Charge varchar(255) NOT NULL,
     Verfallsdatum datetime NULL,
     Menge decimal(21,8) NULL,
+    -- order and running numbers of the batch (151)
+    AnzeigeIndex int NULL,
+    LfdNummerInCharge int NULL,
+    LfdNummerInArtikelCharge int NULL,
     PRIMARY KEY (Versandeinheit, Charge)
 )
 GO

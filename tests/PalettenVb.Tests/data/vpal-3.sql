@@ -10,6 +10,8 @@ ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL
 GO
 ALTER TABLE ELBELORChargen ADD USER_SchichtID int NULL
 GO
+ALTER TABLE ELBELORChargen ADD USER_IstFreigegeben smallint NULL
+GO
 -- Bins 3001 (production) and 3002 (finished goods) in store PC.
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, Dimensionsebene, IstGesperrt) VALUES (3001, 1, 'PC', 'PC-01', 'Produktion', 1, 0)
 GO
@@ -29,4 +31,10 @@ GO
 -- Label job 3002 of order 3001 on machine 07, prepared and not yet released: PC-300, 40 cartons (KRT, 12 pieces) a
 -- pallet, 10 a layer on 4 layers, target bin 3002, target quantity 960 pieces.
 INSERT INTO abaPalettenEtikettenJobs (Mandant, ProdAuftragNr, PalettenJob, Artikelnummer, Bezeichnung1, Periode, MaschinenNr, Ziellager, ZielLagerplatzID, MehrprodZulaessig, IstFreigegeben, IstBeendet, IstTemporaer, MEHandelseinheit, MengeHandelseinheiten, AnzahlIEKartonProLage, AnzahlLagen, AuspraegungID, Belegjahr, Sollmenge, SollmengeBasis, SollmengeEinheit, SollmengeArt, Menge, MengeBasis, Mengeneinheit, MengeArt, MengeBasisEinheit, MengeBasisNKS, MengeLagerUmrechnung, MengeLagerEinheit, MengeVKUmrechnung, MengeVKEinheit, MengeVPUmrechnung, MengeartHandelseinheit, MengeHandelseinheitUmrechnung, Chargenpflicht, Nachweispflicht) VALUES (1, 3001, 3002, 'PC-300', 'Joghurt 150 g', 2026012, '07', 'PC', 3002, 0, 0, 0, 0, 'KRT', 40, 10, 4, 0, 2026, 960, 960, 'Stk', 0, 480, 480, 'Stk', 0, 'Stk', 0, 1, 'Stk', 1, 'Stk', 1, -1, 12, 0, 0)
+GO
+-- VPAL-16: the applicator of machine 07 reported pallet 3101 (2026) of order 3001: PC-300, 40 cartons, bin 3002; and
+-- pallet 3102 with batch C-3102 (good until 2027-03-31), whose batch needs the batch management licence.
+INSERT INTO abaPalEtiApplikatorPaletten (Versandeinheit, Belegjahr, MaschinenNr, Artikelnummer, AuspraegungID, PlatzID, Herstellungsdatum, ProdAuftragNr, IstAnbruchPalette, MengeHandelseinheiten, LfdNummerInFA, AnzahlIEKartonProLage, AnzahlLagen, IstImportiert, IstGeaendert, IstAenderungImportiert, IstFehler) VALUES (3101, 2026, '07', 'PC-300', 0, 3002, '2026-12-18 10:00:00', 3001, 0, 40, '1', 10, 4, 0, 0, 0, 0)
+GO
+INSERT INTO abaPalEtiApplikatorPaletten (Versandeinheit, Belegjahr, MaschinenNr, Artikelnummer, AuspraegungID, PlatzID, Herstellungsdatum, ProdAuftragNr, IstAnbruchPalette, MengeHandelseinheiten, Charge, Verfallsdatum, LfdNummerInFA, AnzahlIEKartonProLage, AnzahlLagen, IstImportiert, IstGeaendert, IstAenderungImportiert, IstFehler) VALUES (3102, 2026, '07', 'PC-300', 0, 3002, '2026-12-18 10:05:00', 3001, 0, 40, 'C-3102', '2027-03-31', '2', 10, 4, 0, 0, 0, 0)
 GO
