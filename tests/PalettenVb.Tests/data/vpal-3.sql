@@ -22,8 +22,9 @@ INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Bas
 GO
 INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID) VALUES ('PC-300', 1, 0)
 GO
--- Production order 3001 without PPS (abaPalettenFertigungsAuftraege): 960 pieces PC-300 to bin 3002, scheduled, open.
-INSERT INTO abaPalettenFertigungsAuftraege (Mandant, BelID, Artikelnummer, AuspraegungID, PlatzID, Fertigungmenge, IstEingelastet, IstBeendet) VALUES (1, 3001, 'PC-300', 0, 3002, 960, -1, 0)
+-- Production order 3001 without PPS (abaPalettenFertigungsAuftraege): 960 pieces PC-300 to bin 3002, scheduled, open; it
+-- books internal production order 3601.
+INSERT INTO abaPalettenFertigungsAuftraege (Mandant, BelID, IFBelID, Istmenge, Artikelnummer, AuspraegungID, PlatzID, Fertigungmenge, IstEingelastet, IstBeendet) VALUES (1, 3001, 3601, 0, 'PC-300', 0, 3002, 960, -1, 0)
 GO
 -- An earlier, finished label job 3000 of order 3001 on machine 07 (a new job of the order takes its machine).
 INSERT INTO abaPalettenEtikettenJobs (Mandant, ProdAuftragNr, PalettenJob, Artikelnummer, AuspraegungID, MaschinenNr, IstFreigegeben, IstBeendet, IstTemporaer) VALUES (1, 3001, 3000, 'PC-300', 0, '07', -1, -1, 0)
@@ -37,4 +38,35 @@ GO
 INSERT INTO abaPalEtiApplikatorPaletten (Versandeinheit, Belegjahr, MaschinenNr, Artikelnummer, AuspraegungID, PlatzID, Herstellungsdatum, ProdAuftragNr, IstAnbruchPalette, MengeHandelseinheiten, LfdNummerInFA, AnzahlIEKartonProLage, AnzahlLagen, IstImportiert, IstGeaendert, IstAenderungImportiert, IstFehler) VALUES (3101, 2026, '07', 'PC-300', 0, 3002, '2026-12-18 10:00:00', 3001, 0, 40, '1', 10, 4, 0, 0, 0, 0)
 GO
 INSERT INTO abaPalEtiApplikatorPaletten (Versandeinheit, Belegjahr, MaschinenNr, Artikelnummer, AuspraegungID, PlatzID, Herstellungsdatum, ProdAuftragNr, IstAnbruchPalette, MengeHandelseinheiten, Charge, Verfallsdatum, LfdNummerInFA, AnzahlIEKartonProLage, AnzahlLagen, IstImportiert, IstGeaendert, IstAenderungImportiert, IstFehler) VALUES (3102, 2026, '07', 'PC-300', 0, 3002, '2026-12-18 10:05:00', 3001, 0, 40, 'C-3102', '2027-03-31', '2', 10, 4, 0, 0, 0, 0)
+GO
+-- VPAL-17: internal production order 3601 of order 3001 (960 pieces PC-300).
+INSERT INTO KHKIFAuftraege (Mandant, BelID, Artikelnummer, AuspraegungID, Bezeichnung1, MengeBasis, MengeBasisEinheit) VALUES (1, 3601, 'PC-300', 0, 'Joghurt 150 g', 960, 'Stk')
+GO
+-- Its component: 0.15 kg milk PC-MILCH a piece (144 kg), taken from bin 3001 (200 kg in stock).
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit, Chargenpflicht, Lagerfuehrung, Lagerplatzzuordnung, PlatzID) VALUES (1, 'PC-MILCH', 'MILCH', 'Milch', 'kg', 0, -1, -1, 3001)
+GO
+INSERT INTO ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID, MittlererEK) VALUES (1, 'PC-MILCH', 0, 0.5)
+GO
+INSERT INTO KHKIFAuftraegeStuecklisten (Mandant, BelID, Sortierung, Artikelnummer, AuspraegungID, MengeFaktor, MengeBasis, MengeBasisEinheit) VALUES (1, 3601, 1, 'PC-MILCH', 0, 0.15, 144, 'kg')
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 3001, 3001, 'PC-MILCH', 0, 200)
+GO
+-- Order 3001 also as PPS production order (for the BRARARIX variant): 960 pieces PC-300 to bin 3002, open.
+INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt) VALUES (3001, 1, 0, 2026, 3001, 'PC-300', 'Joghurt 150 g', 'PC-300', 960, 960, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 3002, 'ZF', -1, -1, '')
+GO
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) SELECT 1, 'ZF', 'Zugang Fertigung', 1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'ZF')
+GO
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) SELECT 1, 202612, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0 WHERE NOT EXISTS (SELECT 1 FROM ELBELORMandantenPerioden WHERE Mandant = 1 AND Jahr = 2026 AND Periode = 12)
+GO
+-- Pallet processing books a finished-goods feedback per pallet (property 250203924 = 1, PPS).
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203924, 0, 1, 'Paletten Rueckmeldungstyp', '1', '*')
+GO
+-- The completion report (material withdrawal) of the processed pallets runs as a second step (property 250203931 = 2).
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203931, 0, 1, 'Paletten Fertigmeldung', '2', '*')
+GO
+-- Pallet 3201 (2026) of order 3001 and job 3002: 480 pieces PC-300 (40 cartons), printed and scanned at machine 07, not
+-- processed yet.
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, ProdAuftragNr, MaschinenNr, ZielLagerplatzID, LagerplatzID, PalettenEtikettenJob, Herstellungsdatum, GedrucktDatum, GescanntDatum, IstFreigegeben, FreigabeStatus, Aktiv, IstGeloescht, IstInBestand, IstScanVerarbeitet, IstScanVerarbeitetFehler, IstVerarbeitet2Fertigmeldung, IstVerarbeitet2FertigmeldungFehler, IstManuellGescannt) VALUES (1, 3201, 2026, 3201, 3001, '07', 3002, 3002, 3002, '2026-12-18 11:00:00', '2026-12-18 11:00:00', '2026-12-18 11:30:00', -1, 3, -1, 0, 0, 0, 0, 0, 0, 0)
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit, MengeHandelseinheiten, MEHandelseinheit, MengeHandelseinheitUmrechnung, MengeartHandelseinheit, MengeLagerUmrechnung, MengeVKUmrechnung, MengeVPUmrechnung) VALUES (1, 3201, 2026, 1, 'PC-300', 0, 'Joghurt 150 g', 480, 0, 480, 'Stk', 'Stk', 40, 'KRT', 12, -1, 1, 1, 1)
 GO
