@@ -1,0 +1,120 @@
+Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten.Jobs
+Imports Renlarex.OfficeLine.Shared
+Imports Xunit
+
+''' <summary>The jobs VPAL-15 … VPAL-17 of 151 on the company of data/vpal-3.sql (order 3001 of PC-300 with internal order
+''' 3601, label job 3002 on machine 07, applicator rows 3101/3102, scanned pallet 3201).</summary>
+Public Class PalettenJobTests3
+    Implements IDisposable
+
+    ' each test's own copy of the company database, removed afterwards
+    Private ReadOnly _file As String = NewFile()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(_file)
+    End Sub
+
+    Private Function Job(man As Renlarex.OfficeLine.Engine.Mandant) As EtikettenJob
+        Dim j As New EtikettenJob()
+        j.Initialize(man, True)
+        Return j
+    End Function
+
+    ' VPAL-15: a job made from production order 3001 takes its article, target bin and the quantity still to print (960
+    ' pieces less the 480 printed on pallet 3201) and the article's pallet of 40 cartons of 12; saved as a new job.
+    <Fact>
+    Public Sub JobFromProductionOrderIsSaved()
+        Using man = Open(_file)
+            Dim j = Job(man)
+            Assert.True(j.InitJobForAdminFa(3001, 0, "Bauknecht PPS"))
+            Assert.True(j.Save(), j.Errors.GetDescriptionSummary())
+            Assert.Equal(480D, CDec(Scalar(man, "SELECT Sollmenge FROM abaPalettenEtikettenJobs WHERE PalettenJob = " & j.JobId)))
+            Assert.Equal(480D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenEtikettenJobs WHERE PalettenJob = " & j.JobId)))
+            Assert.Equal(3002L, CLng(Scalar(man, "SELECT ZielLagerplatzID FROM abaPalettenEtikettenJobs WHERE PalettenJob = " & j.JobId)))
+        End Using
+    End Sub
+
+    ' VPAL-15: a finished production order is refused (error 5003), no job is started.
+    <Fact>
+    Public Sub FinishedProductionOrderIsRefused()
+        Using man = Open(_file)
+            Execute(man, "UPDATE abaPalettenFertigungsAuftraege SET IstBeendet = -1 WHERE BelID = 3001")
+            Dim errors As New ApplicationStateInfo
+            Assert.False(Job(man).InitJobForAdminFa(3001, 0, "Bauknecht PPS", Nothing, errors))
+            Assert.Equal(5003, errors.Cast(Of ApplicationStateInfoItem)().Single().Number)
+        End Using
+    End Sub
+
+    ' VPAL-15: job 3002 released with the applicator gets the machine's print job; a pallet made from it carries the job's
+    ' 40 cartons (480 pieces) for order 3001; ending the job ends the print job.
+    <Fact>
+    Public Sub ReleasedJobCreatesPallet()
+        Using man = Open(_file)
+            Dim j = Job(man)
+            Assert.True(j.Read(3002))
+            Assert.True(j.Freigeben(False, True), j.Errors.GetDescriptionSummary())
+            Assert.Equal(3002L, CLng(Scalar(man, "SELECT PalettenJob FROM abaPalEtiApplikator WHERE MaschinenNr = '07'")))
+            Dim nve As String = ""
+            Assert.True(j.CreatePalette(False, False, nve), j.Errors.GetDescriptionSummary())
+            Assert.Equal(480D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = " & CLng(nve))))
+            Assert.Equal(3001L, CLng(Scalar(man, "SELECT ProdAuftragNr FROM abaPaletten WHERE PalettenEtikettenJob = 3002 AND Versandeinheit = " & CLng(nve))))
+            j.Beenden()
+            Assert.Equal(-1L, CLng(Scalar(man, "SELECT IstBeendet FROM abaPalEtiApplikator WHERE MaschinenNr = '07'")))
+        End Using
+    End Sub
+
+    ' VPAL-15: a job that is not released makes no pallet.
+    <Fact>
+    Public Sub JobNotReleasedMakesNoPallet()
+        Using man = Open(_file)
+            Dim j = Job(man)
+            Assert.True(j.Read(3002))
+            Dim vorher = CLng(Scalar(man, "SELECT COUNT(*) FROM abaPaletten"))
+            Assert.False(j.CreatePalette(False, False))
+            Assert.Equal(vorher, CLng(Scalar(man, "SELECT COUNT(*) FROM abaPaletten")))
+        End Using
+    End Sub
+
+    ' VPAL-16: the applicator's pallet 3101 becomes pallet 31011 of job 3002 (40 cartons, 480 pieces); the row with batch
+    ' C-3102 is marked failed, the batch management licence being refused.
+    <Fact>
+    Public Sub ApplicatorImportCreatesPallets()
+        Using man = Open(_file)
+            Dim appl As New ApplicatorJob()
+            appl.Import(man)
+            Assert.Equal(480D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 31011")))
+            Assert.Equal(3002L, CLng(Scalar(man, "SELECT PalettenEtikettenJob FROM abaPaletten WHERE Versandeinheit = 31011")))
+            Assert.Equal("-1|0", CStr(Scalar(man, "SELECT IstImportiert || '|' || IstFehler FROM abaPalEtiApplikatorPaletten WHERE Versandeinheit = 3101")))
+            Assert.Contains("Lizenz", CStr(Scalar(man, "SELECT Meldungen FROM abaPalEtiApplikatorPaletten WHERE Versandeinheit = 3102 AND IstFehler = -1")))
+        End Using
+    End Sub
+
+    ' VPAL-17: scanned pallet 3201 of order 3001 is booked into stock on bin 3002 as finished goods of internal order 3601;
+    ' the completion step then marks it reported.
+    <Fact>
+    Public Sub ScannedPalletIsProcessed()
+        Using man = Open(_file)
+            Dim vm As New VerarbeitenManager(man, False, True)
+            vm.Execute1(3001, "INTERNE_FA", 0, "", 0, "-1", False)
+            Assert.Equal(0, vm.Errors.Count)
+            Assert.Equal(480D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 3002 AND Artikelnummer = 'PC-300'")))
+            Assert.Equal(480D, CDec(Scalar(man, "SELECT MengeBasis FROM KHKIFAuftraege WHERE BelID = 3601")))
+            Assert.Equal("-1|-1|0", CStr(Scalar(man, "SELECT IstScanVerarbeitet || '|' || IstInBestand || '|' || IstVerarbeitet2Fertigmeldung FROM abaPaletten WHERE Versandeinheit = 3201")))
+            vm.Execute2(3001, "INTERNE_FA")
+            Assert.Equal(-1L, CLng(Scalar(man, "SELECT IstVerarbeitet2Fertigmeldung FROM abaPaletten WHERE Versandeinheit = 3201")))
+        End Using
+    End Sub
+
+    ' VPAL-17: with the PPS variant the feedback needs the PPS licence, which is refused: the pallet stays unprocessed.
+    <Fact>
+    Public Sub PpsFeedbackWithoutLicenceLeavesPallet()
+        Using man = Open(_file)
+            Dim vm As New VerarbeitenManager(man, False, True)
+            vm.Execute1(3001, "BRARARIX", 0, "", 0, "-1", False)
+            Assert.NotEqual(0, vm.Errors.Count)
+            Assert.Equal(0L, CLng(Scalar(man, "SELECT IstScanVerarbeitet FROM abaPaletten WHERE Versandeinheit = 3201")))
+            Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbestaende WHERE PlatzID = 3002")))
+        End Using
+    End Sub
+
+End Class
