@@ -90,7 +90,7 @@ Public Class PalettenJobTests3
     End Sub
 
     ' VPAL-17: scanned pallet 3201 of order 3001 is booked into stock on bin 3002 as finished goods of internal order 3601;
-    ' the completion step then marks it reported.
+    ' the completion step then takes its material (480 x 0.15 kg milk from bin 3001) and marks it reported.
     <Fact>
     Public Sub ScannedPalletIsProcessed()
         Using man = Open(_file)
@@ -101,6 +101,7 @@ Public Class PalettenJobTests3
             Assert.Equal(480D, CDec(Scalar(man, "SELECT MengeBasis FROM KHKIFAuftraege WHERE BelID = 3601")))
             Assert.Equal("-1|-1|0", CStr(Scalar(man, "SELECT IstScanVerarbeitet || '|' || IstInBestand || '|' || IstVerarbeitet2Fertigmeldung FROM abaPaletten WHERE Versandeinheit = 3201")))
             vm.Execute2(3001, "INTERNE_FA")
+            Assert.Equal(128D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 3001 AND Artikelnummer = 'PC-MILCH'")))
             Assert.Equal(-1L, CLng(Scalar(man, "SELECT IstVerarbeitet2Fertigmeldung FROM abaPaletten WHERE Versandeinheit = 3201")))
         End Using
     End Sub

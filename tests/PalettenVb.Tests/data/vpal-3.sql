@@ -42,8 +42,8 @@ GO
 -- VPAL-17: internal production order 3601 of order 3001 (960 pieces PC-300).
 INSERT INTO KHKIFAuftraege (Mandant, BelID, Artikelnummer, AuspraegungID, Bezeichnung1, MengeBasis, MengeBasisEinheit) VALUES (1, 3601, 'PC-300', 0, 'Joghurt 150 g', 960, 'Stk')
 GO
--- Its component: 0.15 kg milk PC-MILCH a piece (144 kg), taken from bin 3001 (200 kg in stock).
-INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit, Chargenpflicht, Lagerfuehrung, Lagerplatzzuordnung, PlatzID) VALUES (1, 'PC-MILCH', 'MILCH', 'Milch', 'kg', 0, -1, -1, 3001)
+-- Its component: 0.15 kg milk PC-MILCH a piece (144 kg), taken from its bin 3001 (200 kg in stock) with movement type EF.
+INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit, Chargenpflicht, Lagerfuehrung, PlatzID) VALUES (1, 'PC-MILCH', 'MILCH', 'Milch', 'kg', 0, -1, 3001)
 GO
 INSERT INTO ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID, MittlererEK) VALUES (1, 'PC-MILCH', 0, 0.5)
 GO
@@ -55,6 +55,8 @@ GO
 INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt) VALUES (3001, 1, 0, 2026, 3001, 'PC-300', 'Joghurt 150 g', 'PC-300', 960, 960, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 3002, 'ZF', -1, -1, '')
 GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) SELECT 1, 'ZF', 'Zugang Fertigung', 1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'ZF')
+GO
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) SELECT 1, 'EF', 'Entnahme Fertigung', -1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'EF')
 GO
 INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) SELECT 1, 202612, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0 WHERE NOT EXISTS (SELECT 1 FROM ELBELORMandantenPerioden WHERE Mandant = 1 AND Jahr = 2026 AND Periode = 12)
 GO

@@ -127,6 +127,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public BelegStueckliste InitializeStuecklistenelement(string artikelnummer, int auspraegungsHandle, decimal mengeBasis)
         {
             var element = new BelegStueckliste { Parent = this, Artikelnummer = artikelnummer, AuspraegungsHandle = auspraegungsHandle, MengeBasis = mengeBasis, BelegHandle = Parent?.Handle ?? 0, PositionsHandle = Handle, Lagerplatz = new LagerPositionCollection() };
+            // the quantity given is also the element's factor per piece (019/173 pass the factor and set the base quantity
+            // themselves, 048 sets its factor itself)
+            element.MengeFaktor = mengeBasis;
+            // the component's stock position on its article's bin (ELBELORArtikel.PlatzID), when it has one
+            var man = Parent?.Mandant;
+            var platz = man == null ? 0 : man.MainDevice.Lookup.GetInt32("PlatzID", "ELBELORArtikel", "Mandant = " + man.Id + " AND Artikelnummer = " + SqlStrings.ToSqlString(artikelnummer), 0);
+            if (platz != 0) element.Lagerplatz.Add(new LagerPosition { PlatzHandle = platz, Menge = mengeBasis, MengeBasis = mengeBasis });
             Stueckliste.Add(element);
             return element;
         }
