@@ -71,4 +71,7 @@ Public Enum TrackingEventType As Int16
     Reservation = Kommissionierung
     ' the name the serial labels of a production order (141) give it
     Manufacturing = Produktion
+    ' names of the pallet processing (151): the production order's total feedback, the stock booking of its pallets
+    ProdAuftrag = Produktion
+    LagerBew = Lager
 End Enum

@@ -64,6 +64,12 @@ namespace Renlarex.OfficeLine.Engine
         // names of the serial numbers (141)
         YesNo = Flag,
         Integer16 = SmallNumber,
-        Integer32 = Number
+        Integer32 = Number,
+        // names of the pallet label jobs (151)
+        Bool = Flag,
+        Enum = SmallNumber,
+        Option = SmallNumber,
+        Long = Number,
+        Double = Price
     }
 }

@@ -65,6 +65,11 @@ namespace Renlarex.OfficeLine.Engine
         Realmenge = LagerMengeneinheit,
         // name of 140 (batch print): the trade unit of a document position, compared with the position's Mengenart
         // (Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Handelsmengenart = 1)
-        Handelseinheit = 1
+        Handelseinheit = 1,
+        // names of the pallet label job (151): the unit a production order's target quantity is counted in
+        MengeBasis = Basismengeneinheit,
+        MengeLagerUmrechnung = LagerMengeneinheit,
+        MengeVerkaufsumrechnung = VerpackungsMengeneinheit,
+        MengeVerpackungsumrechnung = VerpackungsMengeneinheitVK
     }
 }
