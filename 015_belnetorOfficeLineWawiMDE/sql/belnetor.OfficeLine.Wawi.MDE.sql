@@ -27,3 +27,39 @@ CREATE TABLE abaMdeProtokoll (
     PRIMARY KEY (Mandant, JobID, ID)
 )
 GO
+
+-- 015 (MDE release): the signature captured on the device, copied onto the ERP document it became
+-- (MdeBuildAbfBelege.SaveUnterschriftToAbfBeleg, MdeBuildAbf.saveUnterschrift).
+CREATE TABLE abaMdeEKBelege (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Unterschrift varbinary(max) NULL,
+    UnterschriftFormat varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID)
+)
+GO
+
+CREATE TABLE abaMdeVKBelege (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    Unterschrift varbinary(max) NULL,
+    UnterschriftFormat varchar(255) NULL,
+    PRIMARY KEY (Mandant, BelID)
+)
+GO
+
+-- 015 (MDE target documents): release settings per MDE document type and article / article group
+-- (MdeBelegart.InitSollbelegDetails; Kennzeichen '*' = every type).
+CREATE TABLE quateLixBelegartenFreigabeEinstellungenArtikel (
+    ID int NOT NULL,
+    Mandant smallint NOT NULL,
+    Kennzeichen varchar(255) NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungId int NULL,
+    Artikelgruppe varchar(255) NULL,
+    Modus int NULL,
+    Aktiv smallint NULL,
+    Kommentar varchar(255) NULL,
+    PRIMARY KEY (Mandant, ID)
+)
+GO

@@ -489,7 +489,7 @@ Imports belnetor.Sage100.Integration.Data
     End Function
 
     Public Shared Function HatRVB() As Boolean
-        Dim progId As String = "belnetor.OfficeLine.Wawi.RVB.Paletten.Interop, belnetor.OfficeLine.Wawi.RVB.Paletten.Interop.abaPalette"
+        Dim progId As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.LadungstraegerContainer"
         Try
             ' Creating an instance is the existence test. Any failure to load or construct the
             ' component counts as "not installed".
@@ -1961,7 +1961,7 @@ Imports belnetor.Sage100.Integration.Data
     ''' <returns>replaced string</returns>
     ''' <remarks></remarks>
     Public Shared Function MdeReplaceBezVersandeinheit(ByVal man As Mandant, ByVal expression As String) As String
-        Dim rvbProgId As String = "belnetor.OfficeLine.Wawi.RVB.Basic, belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions"
+        Dim rvbProgId As String = "belnetor.OfficeLine.Wawi.RENROZO.Basic, belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions"
         Try
             ''do interop
             Dim obj As Object

@@ -1831,7 +1831,7 @@ Public Class MdeBeleg
                     ' The container is created by type name at run time. Init is given this
                     ' document's key, so when the key is copied it runs after the key copy
                     ' above.
-                    _ladungstraegerContainer = CType(belnetor.OfficeLine.Integration.ObjectFactory.Create("belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.LadungstraegerContainer"), belnetor.OfficeLine.Integration.Paletten.ILadungstraegerContainer)
+                    _ladungstraegerContainer = CType(belnetor.OfficeLine.Integration.ObjectFactory.Create("belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.LadungstraegerContainer"), belnetor.OfficeLine.Integration.Paletten.ILadungstraegerContainer)
                     _ladungstraegerContainer.CopyValues(Me._man, .LadungstraegerContainer)
                     _ladungstraegerContainer.Init(Me.MdeBelID, Me.SessionId, Me.MachineID)
                 End If

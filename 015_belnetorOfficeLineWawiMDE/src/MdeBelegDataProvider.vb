@@ -88,7 +88,7 @@ Public Class MdeBelegDataProvider
                 If MdeBasicFunctions.HatRVB Then
                     ' Load carriers are only created when HatRVB is set; otherwise the container
                     ' is cleared.
-                    mdeBeleg.LadungstraegerContainer = CType(ObjectFactory.Create("belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.LadungstraegerContainer"), ILadungstraegerContainer)
+                    mdeBeleg.LadungstraegerContainer = CType(ObjectFactory.Create("belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.LadungstraegerContainer"), ILadungstraegerContainer)
                     mdeBeleg.LadungstraegerContainer.Init(mdeBeleg.MdeBelID, mdeBeleg.SessionId, mdeBeleg.MachineID)
                     ' Archive documents keep no load carriers, so only the container's Init runs
                     ' for them.

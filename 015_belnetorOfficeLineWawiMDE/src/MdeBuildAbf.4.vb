@@ -191,6 +191,8 @@ Partial Public Class MdeBuildAbf
 
 			Message.DoMeterUpdate()
 
+			If Not bIsPostError AndAlso Not saveBelegValidation(beleg, AutoVerarbeiten) Then bIsPostError = True
+
 			If Not bIsPostError Then
 				' This builder is stored in the document's GarritixProperties under its full
 				' runtime type name, where code reading those properties during Save can find

@@ -60,6 +60,7 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
     Public Overrides Function Initialize(man As Mandant, belegjahr As Short, mdeBeleg As MdeBeleg, errors As ApplicationStateInfo, autoVerarbeiten As Boolean) As Boolean
         If MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten) Then
             _lagerFunctions = New Renlarex.OfficeLine.Wawi.LagerEngine.LagerFunctions(man, mdeBeleg.Belegdatum, belegjahr)
+            _lagerJob = New Renlarex.OfficeLine.Wawi.LagerEngine.LagerJob(man, mdeBeleg.Belegdatum, belegjahr)
             Me.TrotzWarnungSpeichern = man.PropertyManager.PropertiesAllUsers.GetBoolean(250200448, False)
             Return Me.Errors.NumberOfErrors = 0
         Else

@@ -20,7 +20,7 @@ Friend Module ToolsPaletten
 
         Dim obj As [Object] = Nothing
 
-        Dim sName As String = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalettenCollection"
+        Dim sName As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenCollection"
 
         Try
             obj = ObjectFactory.Create(sName, New [Object]() {man, Nothing, errors})
@@ -38,7 +38,7 @@ Friend Module ToolsPaletten
             FormatVersandeinheit = nve
             Dim s As String = nve
             If MdeBasicFunctions.HatRVB Then
-                s = ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.BasicFunctions", "FormatVersandeinheit", New Object() {man, nve}).ToString
+                s = ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.BasicFunctions", "FormatVersandeinheit", New Object() {man, nve}).ToString
             End If
             FormatVersandeinheit = s
         Catch ex As Exception
@@ -62,7 +62,7 @@ Friend Module ToolsPaletten
                 ' 0 falls back to RVB's current shift. Without RVB, the result is always 0.
                 If nId = 0 Then
                     If MdeBasicFunctions.HatRVB Then
-                        nId = ConversionHelper.ToInt32(ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RVB.Basic, belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions", "CurrentSchichtID", New Object() {man}))
+                        nId = ConversionHelper.ToInt32(ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RENROZO.Basic, belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions", "CurrentSchichtID", New Object() {man}))
                     End If
                 End If
                 Return nId
@@ -81,7 +81,7 @@ Friend Module ToolsPaletten
             Dim Tan As Integer = 0
             Try
                 If MdeBasicFunctions.HatRVB Then
-                    Tan = ConversionHelper.ToInt32(ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RVB.Basic, belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions", "GetPalettenTan", New Object() {man, key, increment}))
+                    Tan = ConversionHelper.ToInt32(ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RENROZO.Basic, belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions", "GetPalettenTan", New Object() {man, key, increment}))
                 End If
                 Return Tan
             Catch ex As Exception
@@ -95,7 +95,7 @@ Friend Module ToolsPaletten
             Dim Tan As Integer = 0
             Try
                 If MdeBasicFunctions.HatRVB Then
-                    Tan = ConversionHelper.ToInt32(ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RVB.Basic, belnetor.OfficeLine.Wawi.RVB.Basic.BasicFunctions", "GetChargenTan", New Object() {man, key, increment}))
+                    Tan = ConversionHelper.ToInt32(ObjectFactory.ExecuteStaticMethod("belnetor.OfficeLine.Wawi.RENROZO.Basic, belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions", "GetChargenTan", New Object() {man, key, increment}))
                 End If
                 Return Tan
             Catch ex As Exception

@@ -93,6 +93,9 @@ namespace SqlServerStandIn
             }
             int s = pos;
             int e = Scan(code, pos, false);
+            // statements with no semicolon between them (DELETE … DELETE …): SQLite needs them run one by one
+            if (e < code.Length && code[e] != ';' && !TSqlTranslator.IsWord(code, e, "END") && !TSqlTranslator.IsWord(code, e, "ELSE") && !PreviousWordIs(code, e, "DO"))
+                control = true;
             pos = e;
             var sql = TSqlTranslator.Restore(code.Substring(s, e - s).Trim(), literals);
             if (TSqlTranslator.IsWord(sql, 0, "EXEC") || TSqlTranslator.IsWord(sql, 0, "EXECUTE") || TSqlTranslator.IsWord(sql, 0, "DECLARE")

@@ -102,7 +102,7 @@ namespace Renlarex.Core.Tools
         public static int ToInt32(object value) => IsEmpty(value) ? 0 : (value is bool b ? (b ? -1 : 0) : value is DateTime dt ? (int)dt.ToOADate() : Convert.ToInt32(ToNumber(value), CultureInfo.InvariantCulture));
         public static long ToInt64(object value) => IsEmpty(value) ? 0 : Convert.ToInt64(ToNumber(value), CultureInfo.InvariantCulture);
         public static byte ToByte(object value) => IsEmpty(value) ? (byte)0 : Convert.ToByte(ToNumber(value), CultureInfo.InvariantCulture);
-        public static decimal ToDecimal(object value) => IsEmpty(value) ? 0m : Convert.ToDecimal(ToNumber(value), CultureInfo.InvariantCulture);
+        public static decimal ToDecimal(object value) => IsEmpty(value) ? 0m : value is DateTime dt ? (decimal)dt.ToOADate() : Convert.ToDecimal(ToNumber(value), CultureInfo.InvariantCulture);
         public static double ToDouble(object value) => IsEmpty(value) ? 0d : Convert.ToDouble(ToNumber(value), CultureInfo.InvariantCulture);
         public static float ToSingle(object value) => (float)ToDouble(value);
         /// <summary>With ignoreGlobalization a text is read with the invariant culture (as ToDecimal).</summary>

@@ -1,0 +1,128 @@
+Imports belnetor.OfficeLine.Wawi.MDE
+Imports Renlarex.OfficeLine.Engine
+Imports Renlarex.OfficeLine.Shared
+Imports Xunit
+
+''' <summary>015's MDE jobs on vmde-seed.sql: a captured document of device VMDE is released by the engine its
+''' document type names (MdeBuildEngineFactory), as the release tasks and screens call it.</summary>
+Public Class MdeBuildTests
+
+    Private Shared Function Load(man As Mandant, mdeBelId As Long) As MdeBeleg
+        Dim mdeBeleg As New MdeBeleg()
+        Assert.True(mdeBeleg.Initialize(man, 2026S))
+        Assert.True(mdeBeleg.Load("VMDE", 0, mdeBelId, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0), mdeBeleg.Errors.GetDescriptionSummary())
+        Return mdeBeleg
+    End Function
+
+    Private Shared Function Release(man As Mandant, mdeBelId As Long) As IMdeBuildEngine
+        Dim engine = MdeBuildEngineFactory.CreateBuildEngine(man, 2026S, Load(man, mdeBelId), New ApplicationStateInfo(), False)
+        engine.Prepare()
+        engine.Execute()
+        Return engine
+    End Function
+
+    Private Shared Function Count(man As Mandant, sql As String) As Long
+        Return CLng(Scalar(man, sql))
+    End Function
+
+    ''' <summary>VMDE-02</summary>
+    <Fact>
+    Public Sub MdeBeleg_SaveRewritesTheDocumentAndDeleteRemovesItWithItsPositions()
+        Dim man = Open()
+        Dim mdeBeleg = Load(man, 2612190016L)
+        Assert.True(mdeBeleg.LockSemaphore(New ApplicationStateInfo()))
+        mdeBeleg.Memo = "Umlagerung Regal 1"
+        Assert.True(mdeBeleg.Save(MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, True), mdeBeleg.Errors.GetDescriptionSummary())
+        Assert.Equal("Umlagerung Regal 1", Scalar(man, "SELECT Memo FROM abaMdeBelege WHERE MdeBelID = 2612190016"))
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaMdeBelegePositionen WHERE MdeBelID = 2612190016"))
+
+        Assert.True(mdeBeleg.Delete(True, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD), mdeBeleg.Errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM abaMdeBelege WHERE MdeBelID = 2612190016"))
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM abaMdeBelegePositionen WHERE MdeBelID = 2612190016"))
+    End Sub
+
+    ''' <summary>VMDE-03: the sales document is built, its save refused by the MDE VK licence.</summary>
+    <Fact>
+    Public Sub MdeBuildAbf_StopsAtTheRefusedMdeVkLicenceBeforeSaving()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190011L)
+        Assert.Contains("keine Lizenz", engine.Errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORVKBelege WHERE Belegkennzeichen = 'VVL'"))
+    End Sub
+
+    ''' <summary>VMDE-03: the order 5501 the MDE document refers to becomes a delivery note.</summary>
+    <Fact>
+    Public Sub MdeBuildAbfBelegTransform_TurnsTheReferencedOrderIntoADeliveryNote()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190012L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM ELBELORVKBelege WHERE Belegkennzeichen = 'VVL' AND ReferenzBelID = 501"))
+        Assert.Equal(8D, CDec(Scalar(man, "SELECT p.MengeBasis FROM ELBELORVKBelegePositionen p JOIN ELBELORVKBelege b ON b.BelID = p.BelID WHERE b.Belegkennzeichen = 'VVL'")))
+        Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190012"))
+    End Sub
+
+    ''' <summary>VMDE-04</summary>
+    <Fact>
+    Public Sub MdeBuildVersandVk_SavesTheShippingDocumentAndMarksTheMdeDocumentProcessed()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190014L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM ELBELOREKBelege WHERE Belegkennzeichen = 'EVS' AND A0Empfaenger = 'L10001'"))
+        Assert.Equal(1L, Count(man, "SELECT BelIdELBELOR FROM abaMdeBelege WHERE MdeBelID = 2612190014"))
+    End Sub
+
+    ''' <summary>VMDE-05</summary>
+    <Fact>
+    Public Sub MdeBuildKomm_BuildsThePickingDocumentOnAPalletAndQueuesItsLabel()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190015L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal("D10001", Scalar(man, "SELECT A0Empfaenger FROM abaKomBelege"))
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM abaKomBelegePositionen WHERE Artikelnummer = 'A-100'")))
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Artikelnummer = 'A-100' AND MengeBasis = 5"))
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaDruckPaletten"))
+    End Sub
+
+    ''' <summary>VMDE-06: the counted quantity is booked in (movement ZV) on the counted place.</summary>
+    <Fact>
+    Public Sub BestandKorrektur_BooksTheCountedQuantityInOnItsPlace()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190017L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'ZV' AND ZielLPKennung = 11")))
+        Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190017"))
+    End Sub
+
+    ''' <summary>VMDE-06: the bin-to-bin bookings stop at the refused MDE Lager licence, nothing is booked.</summary>
+    <Fact>
+    Public Sub MdeBuildLager_StopsAtTheRefusedMdeLagerLicence()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190016L)
+        Assert.Contains("Lager (29) ist keine Lizenz", engine.Errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungen"))
+    End Sub
+
+    ''' <summary>VMDE-09</summary>
+    <Fact>
+    Public Sub MdeZeitErfassung_OpensTheTimeOfTheOperationOfTheProductionOrder()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190023L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(2002L, Count(man, "SELECT ReferenzBelPosID FROM abaMdeRueckMeldungen WHERE ReferenzBelID = 1001 AND IstEnde = 0"))
+    End Sub
+
+    ''' <summary>VMDE-12: the captured time is not posted to PPS without the PPS time capture licence.</summary>
+    <Fact>
+    Public Sub Save2PPSRueckmeldung_IsRefusedWithoutThePpsTimeCaptureLicence()
+        Dim man = Open()
+        Release(man, 2612190023L)
+        Dim rueckmeldung As New MdeRueckMeldung()
+        Assert.True(rueckmeldung.Initialize(man))
+        Assert.True(rueckmeldung.Load("VMDE", 1, 1001, 2002, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0))
+        Dim errors As New ApplicationStateInfo()
+        Assert.False(rueckmeldung.Save2PPSRueckmeldung(Nothing, True, errors))
+        Assert.Contains("PPS-Zeiterfassung (81) ist keine Lizenz", errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
+    End Sub
+
+End Class
