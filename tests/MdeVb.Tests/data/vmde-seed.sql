@@ -171,7 +171,7 @@ INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstZeitErfassung, IstSol
 VALUES ('V-ZE', 'Zeiterfassung', -1, 0, -1, 14, '', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeZeitErfassung')
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command)
-VALUES ('V-PI', 'Palette in Palette', -1, 0, -1, 15, '', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeBuildPalInPal')
+VALUES ('V-PI', 'Palette in Palette', -1, 0, -1, 15, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeBuildPalInPal')
 GO
 -- MdeBuildAbf
 INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
@@ -297,7 +297,7 @@ VALUES (1, 0, 2612190023, 1, 0, 0, 'VMDE', 5, 5, 0, 0, 0)
 GO
 -- MdeBuildPalInPal
 INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
-VALUES ('VMDE', 1, 0, 2612190024, 'V-PI', 'Palette in Palette', '', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+VALUES ('VMDE', 1, 0, 2612190024, 'V-PI', 'Palette in Palette', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
 GO
 INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
 VALUES (1, 'VMDE', 0, 2612190024, 1, 1, 1, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 12, 0)
