@@ -102,6 +102,15 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungen"))
     End Sub
 
+    ''' <summary>VMDE-07: the count of count list 3 stops at the refused MDE Inventur licence, no count is written.</summary>
+    <Fact>
+    Public Sub MdeBuildInventur_StopsAtTheRefusedMdeInventurLicence()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190018L)
+        Assert.Contains("Inventur (31) ist keine Lizenz", engine.Errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM KHKIVBelegePositionen"))
+    End Sub
+
     ''' <summary>VMDE-09</summary>
     <Fact>
     Public Sub MdeZeitErfassung_OpensTheTimeOfTheOperationOfTheProductionOrder()

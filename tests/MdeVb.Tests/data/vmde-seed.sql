@@ -346,3 +346,10 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung)
 VALUES ('V-SO', 'Lieferschein Soll', -1, -1, -1, 20, 'VVL', 0)
 GO
+-- count list 3 of 2026, the one the inventory MDE document (2612190018) names as its recipient
+DELETE FROM KHKIVBelege WHERE Mandant = 1 AND ZaehllisteID = 3
+GO
+INSERT INTO KHKIVBelege (Mandant, Jahr, ZaehllisteID, Zaehlliste, Zaehldatum, IstVerbucht) VALUES (1, 2026, 3, 'Inventur Halle 1', '2026-12-19', 0)
+GO
+UPDATE abaMdeBelege SET Empfaenger = '3' WHERE MachineID = 'VMDE' AND MdeBelID = 2612190018
+GO
