@@ -384,6 +384,7 @@ Public Class GARRITIXHandler
         Dim container As LadungstraegerContainer
         container = GetLadungstraegerContainer(garritixContextBeleg.Beleg)
         container.Load(garritixContextBeleg.Mandant, garritixContextBeleg.Beleg)
+        Return True
     End Function
 
     Private Function BelegTransform(garritixContext As GarritixContextBelegTransform) As Boolean

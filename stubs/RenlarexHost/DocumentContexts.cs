@@ -65,6 +65,14 @@ namespace RenlarexHost
                     case L.WawiInventurHistorieAfterInsert: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextWawiInventurHistorieAfterInsert(man, id, zl);
                 }
             }
+            // a stock booking saved (020: 109): BuchungsID=<n> of ELBELORLagerplatzbuchungen, with its movement type
+            if (args.TryGetValue("BuchungsID", out var bu))
+            {
+                var handle = int.Parse(bu, CultureInfo.InvariantCulture);
+                var buchung = new Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung(man, DateTime.Today, (short)DateTime.Today.Year) { BuchungsHandle = handle, BuchungsHandleNew = handle };
+                buchung.Bewegungsart = man.MainDevice.Lookup.GetString("Bewegungsart", "ELBELORLagerplatzbuchungen", "Mandant = " + man.Id + " AND BuchungsID = " + handle);
+                return new Renlarex.OfficeLine.Wawi.LagerEngine.GarritixContextLagerbuchung(man, id, buchung);
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -78,6 +86,16 @@ namespace RenlarexHost
             if (pos != null && args.ContainsKey("Position")) pos.Bag.ShortValues["IsSelected"] = -1;
             var container = new DataContainer();
             foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) container.Fill(kv.Key.Substring(10), kv.Value);
+            // 020 takes the host's list ids by number, which this enum names otherwise: Context=Position|Copy|Transform gives the
+            // context that number stands for; PosFlag.<name>=<n> is a mark on the position's GARRITIX properties (the pallet dialog's)
+            foreach (var kv in args.Where(a => a.Key.StartsWith("PosFlag.", StringComparison.Ordinal))) pos.GARRITIXProperties.ShortValues[kv.Key.Substring(8)] = short.Parse(kv.Value, CultureInfo.InvariantCulture);
+            if (args.TryGetValue("Context", out var kind))
+            {
+                var rest = args.Where(a => a.Key != "Context").ToDictionary(a => a.Key, a => a.Value);
+                if (kind == "Position") return new GarritixContextBelegPosition(man, id, pos);
+                if (kind == "Copy") { var c = (GarritixContextBelegPositionCopy)Create(man, L.Beleg_Positionen_kopieren, rest, ref beleg); return new GarritixContextBelegPositionCopy(man, id, c.PositionFrom, c.PositionTo); }
+                if (kind == "Transform") return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var qt) ? int.Parse(qt, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg);
+            }
             if (name.StartsWith("PrintVK", StringComparison.Ordinal) || name.StartsWith("PrintEK", StringComparison.Ordinal))
             {
                 // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO
@@ -355,7 +373,7 @@ namespace RenlarexHost
             if (ctx is GarritixContextBelegProxyServiceCall created && created.Beleg != null) beleg = created.Beleg; // a new document of the call (139)
             if (ctx is Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme iu && iu.Inventur.Errors.NumberOfErrors > 0) Console.WriteLine("Inventur errors:\n" + iu.Inventur.Errors.GetDescriptionSummary());
             if (beleg == null) return;
-            if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
+            if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved" + (beleg.Errors.NumberOfErrors > 0 ? ": " + beleg.Errors.GetDescriptionSummary() : ""));
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
                 Console.WriteLine("save: " + (beleg.Save() ? "done" : "failed " + beleg.Errors.GetDescriptionSummary()));
             Console.WriteLine(Describe(beleg));

@@ -94,6 +94,9 @@ namespace SqlServerStandIn
             int s = pos;
             int e = Scan(code, pos, false);
             pos = e;
+            // T-SQL runs data statements that follow each other without a semicolon (019's DELETE batches); SQLite does not
+            if (e < code.Length && code[e] != ';' && !PreviousWordIs(code, e, "DO") && (TSqlTranslator.IsWord(code, e, "INSERT") || TSqlTranslator.IsWord(code, e, "UPDATE") || TSqlTranslator.IsWord(code, e, "DELETE")))
+                control = true;
             var sql = TSqlTranslator.Restore(code.Substring(s, e - s).Trim(), literals);
             if (TSqlTranslator.IsWord(sql, 0, "EXEC") || TSqlTranslator.IsWord(sql, 0, "EXECUTE") || TSqlTranslator.IsWord(sql, 0, "DECLARE")
                 || TSqlTranslator.IsWord(sql, 0, "RETURN") || TSqlTranslator.IsWord(sql, 0, "PRINT") || Regex.IsMatch(sql, @"^(SET|SELECT)\s+@\w+\s*=", RegexOptions.IgnoreCase)
