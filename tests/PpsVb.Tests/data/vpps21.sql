@@ -1,0 +1,34 @@
+-- Company 1 for the PPS jobs VPPS-01 … 06 (021), after vpal-1.sql, vpal-12.sql and ../RueckmeldungEngine.Tests/data/vpps10.sql (FA 1001: 10 x P-100
+-- from 2 x M-200 each on bin HL-01, operation MONT at AP1; FA 1002 released).
+-- the feedback user field "readjustment" (GesamtFmRetrograd counts readjusted quantities)
+IF COL_LENGTH('abaPpsRueckmeldungenUserFields', 'USER_Nachstellung') IS NULL BEGIN ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_Nachstellung smallint NULL END
+GO
+IF COL_LENGTH('abaPpsRueckmeldungenUserFields', 'USER_IstVerwendetInGesamtFM') IS NULL BEGIN ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_IstVerwendetInGesamtFM smallint NULL END
+GO
+-- the production order's user field: the quantity already reported by total completions
+IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_IstMengeGesamtFM') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_IstMengeGesamtFM decimal(21,8) NULL END
+GO
+-- the article field "book retrograde" (material taken with the completion)
+IF COL_LENGTH('ELBELORArtikel', 'USER_RetrogradBuchen') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_RetrogradBuchen smallint NULL END
+GO
+-- the production order lines' fields that keep the quantities a retrograde completion zeroes (restored afterwards)
+IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_RetrogradSollMengeAlt') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_RetrogradSollMengeAlt decimal(21,8) NULL END
+GO
+IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_RetrogradFertMengeAlt') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_RetrogradFertMengeAlt decimal(21,8) NULL END
+GO
+IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_RetrogradMengeAlt') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_RetrogradMengeAlt decimal(21,8) NULL END
+GO
+-- M-200 is booked retrograde
+UPDATE ELBELORArtikel SET USER_RetrogradBuchen = -1 WHERE Mandant = 1 AND Artikelnummer = 'M-200'
+GO
+-- VPPS-01: FA 1001 has 10 pieces made (reported per operation), not yet completed
+UPDATE ELBELORPpsFaBelege SET Istmenge = 10, IstBegonnen = -1 WHERE Mandant = 1 AND BelID = 1001
+GO
+-- VPPS-06: the production orders' lock status; FA 1002 is locked
+IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_Sperrstatus') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_Sperrstatus smallint NULL END
+GO
+UPDATE ELBELORPpsFaBelege SET USER_Sperrstatus = 1 WHERE Mandant = 1 AND BelID = 1002
+GO
+-- vpps10.sql clears the company's bin stock: pallet 1001's 40 pieces on bin 1001 (vpal-1.sql) stand again
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) SELECT 1, 1001, 1001, 'PA-100', 0, 40 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerplatzbestaende WHERE Mandant = 1 AND BestandsID = 1001)
+GO
