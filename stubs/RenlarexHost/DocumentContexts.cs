@@ -26,6 +26,9 @@ namespace RenlarexHost
             {
                 var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
                 if (!fa.Load(int.Parse(faBelId, CultureInfo.InvariantCulture))) throw new ArgumentException("production order " + faBelId + " not found");
+                // the order about to be loaded onto the work places (181), handed in a parameter bag ("FABeleg")
+                if (id == L.FertigungsAuftrag_Before_Einlasten)
+                    return new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextParameterBag(man, id, new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["FABeleg"] = fa } });
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
@@ -64,6 +67,25 @@ namespace RenlarexHost
                     case L.AfterInventurDelete: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextAfterInventurDelete(man, id, zaehliste);
                     case L.WawiInventurHistorieAfterInsert: return new Renlarex.OfficeLine.Wawi.Inventur.GarritixContextWawiInventurHistorieAfterInsert(man, id, zl);
                 }
+            }
+            // a production feedback saved or deleted (181: Rueckmeldungen_*): a new feedback of 188's engine (given as a plug-in)
+            // filled from Rm.<property>=<value>, handed in the engine's parameter bag ("Rueckmeldung")
+            if (id.ToString().StartsWith("Rueckmeldungen_", StringComparison.Ordinal))
+            {
+                var rmType = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung", false)).FirstOrDefault(t => t != null)
+                             ?? throw new ArgumentException("the feedback events need 188's engine as a plug-in");
+                var rm = Activator.CreateInstance(rmType);
+                rmType.GetMethod("Init", new[] { typeof(Mandant) }).Invoke(rm, new object[] { man });
+                foreach (var kv in args.Where(a => a.Key.StartsWith("Rm.", StringComparison.Ordinal)))
+                {
+                    var prop = rmType.GetProperty(kv.Key.Substring(3));
+                    prop.SetValue(rm, prop.PropertyType.IsEnum ? Enum.Parse(prop.PropertyType, kv.Value) : Convert.ChangeType(kv.Value, prop.PropertyType, CultureInfo.InvariantCulture));
+                }
+                var rmBag = new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["Rueckmeldung"] = rm } };
+                var rmContext = (GarritixContextEngine)Activator.CreateInstance(rmType.Assembly.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag"), rmBag);
+                typeof(GarritixContextEngine).GetProperty("Mandant").SetValue(rmContext, man);
+                typeof(GarritixContextEngine).GetProperty("ListId").SetValue(rmContext, id);
+                return rmContext;
             }
             // a stock booking saved (020: 109): BuchungsID=<n> of ELBELORLagerplatzbuchungen, with its movement type
             if (args.TryGetValue("BuchungsID", out var bu))

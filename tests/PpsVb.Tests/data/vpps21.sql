@@ -32,3 +32,15 @@ GO
 -- vpps10.sql clears the company's bin stock: pallet 1001's 40 pieces on bin 1001 (vpal-1.sql) stand again
 INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) SELECT 1, 1001, 1001, 'PA-100', 0, 40 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerplatzbestaende WHERE Mandant = 1 AND BestandsID = 1001)
 GO
+-- VPAL-18: M-200 is kept on pallets: pallet 1101 (2026) holds 50 pieces on bin HL-01 (1)
+IF COL_LENGTH('ELBELORArtikel', 'USER_IstPalettenArtikel') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_IstPalettenArtikel smallint NULL END
+GO
+UPDATE ELBELORArtikel SET USER_IstPalettenArtikel = -1 WHERE Mandant = 1 AND Artikelnummer = 'M-200'
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, IstInBestand, LagerplatzID, FreigabeStatus, Aktiv, IstGeloescht, Herstellungsdatum) VALUES (1, 1101, 2026, 1101, -1, 1, 3, -1, 0, '2026-12-17 15:00:00')
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit) VALUES (1, 1101, 2026, 1, 'M-200', 0, 'Material', 50, 0, 50, 'Stk', 'Stk')
+GO
+-- the production takes its material from pallets (property 250203959, 2 = FIFO)
+INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) SELECT 250203959, 0, 1, 'Paletten Entnahme', '2', '*' WHERE NOT EXISTS (SELECT 1 FROM ELBELORMandanten WHERE Eigenschaft = 250203959 AND Mandant = 1)
+GO

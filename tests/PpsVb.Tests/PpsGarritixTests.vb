@@ -1,0 +1,63 @@
+Imports Renlarex.OfficeLine.Pps.RueckmeldungEngine
+Imports Renlarex.OfficeLine.Shared
+Imports Renlarex.OfficeLine.Shared.Customizing
+Imports Xunit
+
+''' <summary>181's handler on production feedback and production order events (VPAL-18, VPAL-19), fired the way the host
+''' fires them (Mandant.ExecuteGARRITIX), on the company of data/vpps10.sql + vpps21.sql (FA 1001 takes 2 x M-200 a
+''' piece from bin HL-01, where pallet 1101 holds 50 M-200; FA 1002 locked).</summary>
+Public Class PpsGarritixTests
+    Implements IDisposable
+
+    Private ReadOnly _file As String = NewFile()
+
+    Public Sub New()
+        GarritixDefinitionManager.Register(New belnetor.OfficeLine.Wawi.RENROZO.PPS.GARRITIX.GARRITIXHandler())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GarritixDefinitionManager.Clear()
+        IO.File.Delete(_file)
+    End Sub
+
+    Private Shared Function Feedback(man As Renlarex.OfficeLine.Engine.Mandant, menge As Decimal) As Rueckmeldung
+        Dim rm As New Rueckmeldung()
+        rm.Init(man)
+        rm.RueckmeldungTyp = 2
+        rm.Artikelnummer = "M-200"
+        rm.BelegHandle = 1001
+        rm.BelegPositionsHandle = 2001
+        rm.Menge = menge
+        rm.LagerplatzHandle = 1
+        Return rm
+    End Function
+
+    ' VPAL-18: a material withdrawal of the own production (type 2) of a pallet article takes its stock places from the
+    ' pallets in stock before it is saved.
+    <Fact>
+    Public Sub WithdrawalTakesPalletStock()
+        Using man = Open(_file)
+            Dim rm = Feedback(man, 20D)
+            Dim bag As New ParameterBag()
+            bag.ObjectValues("Rueckmeldung") = rm
+            Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.Rueckmeldungen_Before_Saving, New GarritixContextParameterBag(bag)))
+            Assert.Equal(1, rm.Lagerplaetze(0).PlatzHandle)
+            Assert.Equal(20D, rm.Lagerplaetze.Cast(Of Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition)().Sum(Function(l) l.MengeBasis))
+            ' the 20 pieces come from pallet 1101 (FIFO), which the feedback now carries
+            Dim paletten = belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenDataProvider.GetPaletten(man, rm)
+            Assert.Equal("1101", paletten.Cast(Of belnetor.OfficeLine.Wawi.RENROZO.Paletten.Palette)().Single().Versandeinheit.ToString())
+        End Using
+    End Sub
+
+    ' VPAL-19: saving a locked production order is refused with the lock's message.
+    <Fact>
+    Public Sub LockedOrderIsNotSaved()
+        Using man = Open(_file)
+            Dim fa As New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man)
+            Assert.True(fa.Load(1002))
+            Dim ex = Assert.Throws(Of OfficeLineException)(Function() man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.FertigungsAuftrag_Beleg_Before_Save, New Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, GarritixDefinitionManager.GarritixListId.FertigungsAuftrag_Beleg_Before_Save, fa)))
+            Assert.Contains("1002", ex.Message)
+        End Using
+    End Sub
+
+End Class
