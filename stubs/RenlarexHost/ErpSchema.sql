@@ -3446,3 +3446,20 @@ CREATE TABLE ELBELORLagerassistentDaten (
     Timestamp varchar(255) NULL
 )
 GO
+-- 022 (rough production plan): the shift plans' days with their shift model, and the models' working intervals ("HH:MM")
+CREATE TABLE ELBELORPpsSchichtplan (
+    Mandant smallint NOT NULL,
+    PlanId varchar(255) NOT NULL,
+    PlanTag datetime NOT NULL,
+    Schichtmodell varchar(255) NULL,
+    PRIMARY KEY (Mandant, PlanId, PlanTag)
+)
+GO
+CREATE TABLE ELBELORPpsSchichtmodelleIntervalle (
+    Mandant smallint NOT NULL,
+    Schichtmodellnummer varchar(255) NOT NULL,
+    Intervallbeginn varchar(5) NOT NULL,
+    Intervallende varchar(5) NULL,
+    PRIMARY KEY (Mandant, Schichtmodellnummer, Intervallbeginn)
+)
+GO

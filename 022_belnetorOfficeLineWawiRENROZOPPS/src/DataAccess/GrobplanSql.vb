@@ -461,12 +461,12 @@ Namespace DataAccess
             ' gives 2 hours.
             sql.Append(", CONVERT(money, DATEDIFF(MINUTE, CONVERT(Datetime, '01.01.2012 ' + Intervallbeginn + ':00', 104), CONVERT(Datetime, CASE Intervallende WHEN '24:00' THEN '02.01.2012 00:00' ELSE '01.01.2012 ' + Intervallende + ':00' END, 104))) / 60 AS Stunden")
             sql.Append(", dbo.ELBELORPpsSchichtplan.PlanTag")
-            sql.Append(" FROM dbo.KHKPPSSchichtplan")
+            sql.Append(" FROM dbo.ELBELORPpsSchichtplan")
             sql.Append("  INNER JOIN dbo.ELBELORPpsSchichtmodelleIntervalle WITH (ReadUnCommitted)")
             sql.Append("   ON dbo.ELBELORPpsSchichtplan.Mandant = dbo.ELBELORPpsSchichtmodelleIntervalle.Mandant")
             sql.Append("   AND dbo.ELBELORPpsSchichtplan.Schichtmodell = dbo.ELBELORPpsSchichtmodelleIntervalle.Schichtmodellnummer")
-            sql.Append(" WHERE dbo.KHKPPSSchichtplan.Mandant= @Mandant")
-            sql.Append("  AND dbo.KHKPPSSchichtplan.PlanId IN (SELECT dbo.ELBELORPpsArbeitsplaetze.Schichtplannummer FROM dbo.ELBELORPpsArbeitsplaetze")
+            sql.Append(" WHERE dbo.ELBELORPpsSchichtplan.Mandant= @Mandant")
+            sql.Append("  AND dbo.ELBELORPpsSchichtplan.PlanId IN (SELECT dbo.ELBELORPpsArbeitsplaetze.Schichtplannummer FROM dbo.ELBELORPpsArbeitsplaetze")
             sql.Append(" 								  WHERE dbo.ELBELORPpsArbeitsplaetze.Mandant = @Mandant AND dbo.ELBELORPpsArbeitsplaetze.Arbeitsplatznummer = @Arbeitsplatznummer)")
             ' Day intervals compare only the date part, with start and end both set to the same
             ' day. Week intervals compare PlanTag as stored against the week bounds.

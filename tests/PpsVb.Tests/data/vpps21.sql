@@ -44,3 +44,6 @@ GO
 -- the production takes its material from pallets (property 250203959, 2 = FIFO)
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) SELECT 250203959, 0, 1, 'Paletten Entnahme', '2', '*' WHERE NOT EXISTS (SELECT 1 FROM ELBELORMandanten WHERE Eigenschaft = 250203959 AND Mandant = 1)
 GO
+-- VPPS-03: the production order's quantity before a split (FertigungsauftragSplitter)
+IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_FertigungsmengeAlt') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_FertigungsmengeAlt decimal(21,8) NULL END
+GO

@@ -1,0 +1,65 @@
+Imports belnetor.OfficeLine.Wawi.RENROZO.PPS.Grobplan
+Imports belnetor.OfficeLine.Wawi.RENROZO.PPS.Grobplan.BusinessLogic
+Imports Xunit
+
+''' <summary>The rough production plan of 022 (VPPS-07/08) on the company of data/vpps10.sql + vpps22.sql (FA 1001 with 10 and
+''' FA 1002 with 5 x P-100 in week 51 of 2026 at work place AP1, packing line L1).</summary>
+Public Class GrobplanTests
+    Implements IDisposable
+
+    Private ReadOnly _file As String = NewFile()
+    Private ReadOnly _xlsx As String = IO.Path.Combine(IO.Path.GetTempPath(), "pps-plan-" & Guid.NewGuid().ToString("N") & ".xlsx")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(_file)
+        IO.File.Delete(_xlsx)
+    End Sub
+
+    ' VPPS-07: the plan of week 51 holds AP1 with P-100 and both orders (15 pieces); executing it stores the week.
+    <Fact>
+    Public Sub PlanOfWeekHoldsOrdersOfWorkPlace()
+        Using man = Open(_file)
+            Dim manager As New GrobplanManager(man, 202651)
+            manager.InitializeGrobplanCollection()
+            Assert.Equal(0, manager.Errors.Count)
+            Dim ap = Assert.Single(manager.GrobplanApCollection.Cast(Of Entity.Grobplan.GrobplanAp)())
+            Assert.Equal("AP1", ap.Arbeitsplatz)
+            Dim artikel = Assert.Single(ap.GrobplanApArtikelCollection.Cast(Of Entity.Grobplan.GrobplanApArtikel)())
+            Assert.Equal("P-100", artikel.Artikelnummer)
+            Assert.Equal(15D, artikel.Fertigungsmenge)
+            manager.Execute()
+            Assert.Equal(0, manager.Errors.Count)
+            Assert.Equal(202651L, CLng(Scalar(man, "SELECT Kalenderwoche FROM abaPpsGrobplanKalenderwochen WHERE Mandant = 1")))
+        End Using
+    End Sub
+
+    ' VPPS-08: the plan exported to an Excel file (the Excel stand-in over ClosedXML) and read back.
+    <Fact>
+    Public Sub ExportWritesPlanToExcel()
+        Using man = Open(_file)
+            Dim manager As New GrobplanManager(man, 202651)
+            manager.InitializeGrobplanCollection()
+            Dim export As New ExportManager(man, _xlsx, GrobplanEnum.abaExcelExportModus.Grobplan)
+            export.SetCollection(manager.GrobplanApCollection)
+            export.ExportToExcel()
+            Assert.Equal(0, export.Errors.Count)
+            Using wb As New ClosedXML.Excel.XLWorkbook(_xlsx)
+                Dim ws = wb.Worksheet(1)
+                Assert.Equal("AP1", ws.Cell(4, 1).GetString())
+                Assert.Equal("P-100", ws.Cell(4, 2).GetString())
+                Assert.Equal(15D, ws.Cell(4, 4).GetValue(Of Decimal)())
+                Assert.Contains("KW 51", ws.Cell(1, 5).GetString())
+            End Using
+        End Using
+    End Sub
+
+    ' The plan's week of a date follows DIN 1355: 1 January 2027 (a Friday) still lies in week 53 of 2026.
+    <Fact>
+    Public Sub WeekOfDateAtYearEnd()
+        Using man = Open(_file)
+            Assert.Equal(202651L, CLng(Scalar(man, "SELECT abaGetPpsKalenderwoche('2026-12-18')")))
+            Assert.Equal(202653L, CLng(Scalar(man, "SELECT abaGetPpsKalenderwoche('2027-01-01')")))
+        End Using
+    End Sub
+
+End Class
