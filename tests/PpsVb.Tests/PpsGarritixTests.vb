@@ -60,4 +60,19 @@ Public Class PpsGarritixTests
         End Using
     End Sub
 
+    ' VPAL-19 / VPPS-04: saving a production order with scheduling on (company property 250207813, backwards 250207814 = 0)
+    ' schedules it again from its end: P-100 keeps a day's buffer before and after (end incl. buffer 23.12., start incl. 21.12.).
+    <Fact>
+    Public Sub SavedOrderIsRescheduled()
+        Using man = Open(_file)
+            Execute(man, "INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250207813, 0, 1, 'Terminierung', '1', '*')")
+            Execute(man, "INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250207814, 0, 1, 'Terminierung Richtung', '0', '*')")
+            Dim fa As New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man)
+            Assert.True(fa.Load(1002))
+            Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.FertigungsAuftrag_Beleg_After_Save, New Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, GarritixDefinitionManager.GarritixListId.FertigungsAuftrag_Beleg_After_Save, fa)))
+            Assert.Equal(#12/23/2026#, CDate(Scalar(man, "SELECT USER_SollendterminInklPuffer FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID = 1002")))
+            Assert.Equal(#12/21/2026#, CDate(Scalar(man, "SELECT USER_SollstartterminInklPuffer FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID = 1002")))
+        End Using
+    End Sub
+
 End Class

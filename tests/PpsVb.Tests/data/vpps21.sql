@@ -47,3 +47,21 @@ GO
 -- VPPS-03: the production order's quantity before a split (FertigungsauftragSplitter)
 IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_FertigungsmengeAlt') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_FertigungsmengeAlt decimal(21,8) NULL END
 GO
+-- VPPS-04: the article's scheduling times (days): P-100 needs 2 days with 1 day buffer before and after; the order keeps its
+-- start and end including the buffers
+IF COL_LENGTH('ELBELORArtikel', 'USER_PpsTerminierungPufferzeitVor') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsTerminierungPufferzeitVor smallint NULL END
+GO
+IF COL_LENGTH('ELBELORArtikel', 'USER_PpsTerminierungPufferzeitNach') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsTerminierungPufferzeitNach smallint NULL END
+GO
+IF COL_LENGTH('ELBELORArtikel', 'USER_PpsWiederbeschaffungszeit') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsWiederbeschaffungszeit smallint NULL END
+GO
+IF COL_LENGTH('ELBELORArtikel', 'USER_PpsWiederbeschaffungszeitProMenge') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsWiederbeschaffungszeitProMenge decimal(21,8) NULL END
+GO
+IF COL_LENGTH('ELBELORArtikel', 'USER_PpsTerminierungsAnsatzWiederbeschaffungszeit') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsTerminierungsAnsatzWiederbeschaffungszeit smallint NULL END
+GO
+UPDATE ELBELORArtikel SET USER_PpsTerminierungPufferzeitVor = 1, USER_PpsTerminierungPufferzeitNach = 1, USER_PpsWiederbeschaffungszeit = 2 WHERE Mandant = 1 AND Artikelnummer = 'P-100'
+GO
+IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_SollendterminInklPuffer') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_SollendterminInklPuffer datetime NULL END
+GO
+IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_SollstartterminInklPuffer') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_SollstartterminInklPuffer datetime NULL END
+GO

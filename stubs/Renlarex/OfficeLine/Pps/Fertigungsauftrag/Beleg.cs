@@ -169,6 +169,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 Sollmenge = r.GetDecimal("Sollmenge");
                 Fertigungsmenge = r.GetDecimal("Fertigungmenge");
                 IstMenge = r.GetDecimal("Istmenge");
+                SollStarttermin = ConversionHelper.ToDateTime(r["Sollstarttermin"]);
+                SollEndtermin = ConversionHelper.ToDateTime(r["Sollendtermin"]);
                 IstAktiv = ConversionHelper.IsNullValue(r["Aktiv"]) || r.GetDBBoolean("Aktiv");
                 IstBeendet = r.GetDBBoolean("IstBeendet");
                 AngelegtVon = r.GetString("AngelegtVon");
