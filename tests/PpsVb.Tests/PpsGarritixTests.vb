@@ -60,6 +60,21 @@ Public Class PpsGarritixTests
         End Using
     End Sub
 
+    ' VPAL-19 / VPPS-05: FA 1001 has reserved pallet 1101 (50 M-200 on bin HL-01); when it ends, its reserved pallets go to
+    ' the reservations' target place (bin PR-01, company property 250207812) by an IU booking.
+    <Fact>
+    Public Sub EndedOrderMovesReservedPallets()
+        Using man = Open(_file)
+            Execute(man, "INSERT INTO abaReservierungen (Mandant, Type, BelID, BelPosID, BelPosStID, PlatzID, VorPosID, Artikelnummer, AuspraegungID, MengeLager, MengeBasis, ReservierungWirkung, Charge, IstGeloescht, IstTemporaer, Versandeinheit, Belegjahr, StId) VALUES (1, 80, 1001, 2001, 0, 1, 0, 'M-200', 0, 20, 20, -1, '', 0, 0, 1101, 2026, 1)")
+            Execute(man, "INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250207812, 0, 1, 'Ziellagerplatz Reservierung', '2', '*')")
+            Dim fa As New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man)
+            Assert.True(fa.Load(1001))
+            Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.FertigungsAuftrag_After_END, New Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, GarritixDefinitionManager.GarritixListId.FertigungsAuftrag_After_END, fa)))
+            Assert.Equal(2L, CLng(Scalar(man, "SELECT LagerplatzID FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit = 1101")))
+            Assert.Equal(50D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Mandant = 1 AND Bewegungsart = 'IU' AND HerkunftsLPKennung = 1 AND ZielLPKennung = 2")))
+        End Using
+    End Sub
+
     ' VPAL-19 / VPPS-04: saving a production order with scheduling on (company property 250207813, backwards 250207814 = 0)
     ' schedules it again from its end: P-100 keeps a day's buffer before and after (end incl. buffer 23.12., start incl. 21.12.).
     <Fact>
