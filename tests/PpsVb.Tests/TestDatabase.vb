@@ -10,14 +10,14 @@ Public Module TestDatabase
 
     Private ReadOnly Template As New Lazy(Of String)(
         Function()
-            Dim file = Path.Combine(Path.GetTempPath(), "pps-template-" & Guid.NewGuid().ToString("N") & ".db")
+            Dim file = Path.Combine(Path.GetTempPath(), "ppsvb-template-" & Guid.NewGuid().ToString("N") & ".db")
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser)
             HostSession.Seed(file, Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data"), "*.sql").OrderBy(Function(f) f, StringComparer.Ordinal).ToArray())
             Return file
         End Function)
 
     Public Function NewFile() As String
-        Dim file = Path.Combine(Path.GetTempPath(), "pps-" & Guid.NewGuid().ToString("N") & ".db")
+        Dim file = Path.Combine(Path.GetTempPath(), "ppsvb-" & Guid.NewGuid().ToString("N") & ".db")
         IO.File.Copy(Template.Value, file)
         Return file
     End Function
