@@ -26,6 +26,9 @@ namespace RenlarexHost
             {
                 var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
                 if (!fa.Load(int.Parse(faBelId, CultureInfo.InvariantCulture))) throw new ArgumentException("production order " + faBelId + " not found");
+                // the order about to be loaded onto the work places (181), handed in a parameter bag ("FABeleg")
+                if (id == L.FertigungsAuftrag_Before_Einlasten)
+                    return new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextParameterBag(man, id, new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["FABeleg"] = fa } });
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
@@ -96,6 +99,33 @@ namespace RenlarexHost
                         default: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungAssistentProxyContainerToSeriennummer(man, sn, lc);
                     }
             }
+            // a production feedback saved or deleted (181: Rueckmeldungen_*): a new feedback of 188's engine (given as a plug-in)
+            // filled from Rm.<property>=<value>, handed in the engine's parameter bag ("Rueckmeldung")
+            if (id.ToString().StartsWith("Rueckmeldungen_", StringComparison.Ordinal))
+            {
+                var rmType = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung", false)).FirstOrDefault(t => t != null)
+                             ?? throw new ArgumentException("the feedback events need 188's engine as a plug-in");
+                var rm = Activator.CreateInstance(rmType);
+                rmType.GetMethod("Init", new[] { typeof(Mandant) }).Invoke(rm, new object[] { man });
+                foreach (var kv in args.Where(a => a.Key.StartsWith("Rm.", StringComparison.Ordinal)))
+                {
+                    var prop = rmType.GetProperty(kv.Key.Substring(3));
+                    prop.SetValue(rm, prop.PropertyType.IsEnum ? Enum.Parse(prop.PropertyType, kv.Value) : Convert.ChangeType(kv.Value, prop.PropertyType, CultureInfo.InvariantCulture));
+                }
+                var rmBag = new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["Rueckmeldung"] = rm } };
+                var rmContext = (GarritixContextEngine)Activator.CreateInstance(rmType.Assembly.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag"), rmBag);
+                typeof(GarritixContextEngine).GetProperty("Mandant").SetValue(rmContext, man);
+                typeof(GarritixContextEngine).GetProperty("ListId").SetValue(rmContext, id);
+                return rmContext;
+            }
+            // a stock booking saved (020: 109): BuchungsID=<n> of ELBELORLagerplatzbuchungen, with its movement type
+            if (args.TryGetValue("BuchungsID", out var bu))
+            {
+                var handle = int.Parse(bu, CultureInfo.InvariantCulture);
+                var buchung = new Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung(man, DateTime.Today, (short)DateTime.Today.Year) { BuchungsHandle = handle, BuchungsHandleNew = handle };
+                buchung.Bewegungsart = man.MainDevice.Lookup.GetString("Bewegungsart", "ELBELORLagerplatzbuchungen", "Mandant = " + man.Id + " AND BuchungsID = " + handle);
+                return new Renlarex.OfficeLine.Wawi.LagerEngine.GarritixContextLagerbuchung(man, id, buchung);
+            }
             if (!args.TryGetValue("BelID", out var belId)) return null;
             var name = id.ToString();
             var erf = args.TryGetValue("Erfassungsart", out var e) ? (e.StartsWith("E", StringComparison.OrdinalIgnoreCase) ? Erfassungsart.Einkauf : Erfassungsart.Verkauf)
@@ -122,6 +152,16 @@ namespace RenlarexHost
                     IstPrepareInfoDruck = args.TryGetValue("IstPrepareInfoDruck", out var ip) && ip != "0",
                     IstUebersetzung = args.TryGetValue("IstUebersetzung", out var iu) && iu != "0"
                 };
+            // 020 takes the host's list ids by number, which this enum names otherwise: Context=Position|Copy|Transform gives the
+            // context that number stands for; PosFlag.<name>=<n> is a mark on the position's GARRITIX properties (the pallet dialog's)
+            foreach (var kv in args.Where(a => a.Key.StartsWith("PosFlag.", StringComparison.Ordinal))) pos.GARRITIXProperties.ShortValues[kv.Key.Substring(8)] = short.Parse(kv.Value, CultureInfo.InvariantCulture);
+            if (args.TryGetValue("Context", out var kind))
+            {
+                var rest = args.Where(a => a.Key != "Context").ToDictionary(a => a.Key, a => a.Value);
+                if (kind == "Position") return new GarritixContextBelegPosition(man, id, pos);
+                if (kind == "Copy") { var c = (GarritixContextBelegPositionCopy)Create(man, L.Beleg_Positionen_kopieren, rest, ref beleg); return new GarritixContextBelegPositionCopy(man, id, c.PositionFrom, c.PositionTo); }
+                if (kind == "Transform") return new GarritixContextBelegTransform(man, id, beleg, args.TryGetValue("QuellBelID", out var qt) ? int.Parse(qt, CultureInfo.InvariantCulture) : beleg.HandleReferenzbeleg);
+            }
             if (name.StartsWith("PrintVK", StringComparison.Ordinal) || name.StartsWith("PrintEK", StringComparison.Ordinal))
             {
                 // the print engine's parameters: the Access print database (PrintDataBase=<file>, opened by the DAO
@@ -447,7 +487,7 @@ namespace RenlarexHost
                 if (PrintContainer != null) Console.WriteLine("  container: " + string.Join(", ", PrintContainer.FieldEntries.Select(f => f.Key + "=" + f.Value)) + " VersionStamp=" + PrintContainer.VersionStamp);
             }
             if (beleg == null) return;
-            if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
+            if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved" + (beleg.Errors.NumberOfErrors > 0 ? ": " + beleg.Errors.GetDescriptionSummary() : ""));
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
                 Console.WriteLine("save: " + (beleg.Save() ? "done" : "failed " + beleg.Errors.GetDescriptionSummary()));
             Console.WriteLine(Describe(beleg));

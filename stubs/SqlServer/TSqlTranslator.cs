@@ -490,7 +490,6 @@ namespace SqlServerStandIn
 
         private static bool IsIdentChar(char c) => char.IsLetterOrDigit(c) || c == '_' || c == '@' || c == '#' || c == ']';
 
-        /// <summary>SELECT TOP n … becomes SELECT … LIMIT n, the LIMIT placed at the end of that (sub)query.</summary>
         private static readonly Regex OuterApply = new Regex(@"\bOUTER\s+APPLY\s*\(", Opt);
 
         /// <summary>OUTER APPLY (SELECT [TOP n] a.x, b.y AS z FROM … ) AS T (SQLite has no APPLY): the clause is dropped and each
@@ -536,6 +535,7 @@ namespace SqlServerStandIn
             }
         }
 
+        /// <summary>SELECT TOP n … becomes SELECT … LIMIT n, the LIMIT placed at the end of that (sub)query.</summary>
         private static string MoveTop(string code)
         {
             while (true)
