@@ -26,6 +26,14 @@ namespace RenlarexHost
             {
                 var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
                 if (!fa.Load(int.Parse(faBelId, CultureInfo.InvariantCulture))) throw new ArgumentException("production order " + faBelId + " not found");
+                // FaBag=1: the order engine's parameter-bag context (188's type) with the order as "FABeleg" (156's list 116)
+                if (args.ContainsKey("FaBag"))
+                {
+                    var faBag = new Renlarex.OfficeLine.Shared.ParameterBag();
+                    faBag.ObjectValues["FABeleg"] = fa;
+                    var bagType = Type.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag, Renlarex.OfficeLine.Pps.RueckmeldungEngine", true);
+                    return (GarritixContextEngine)Activator.CreateInstance(bagType, faBag);
+                }
                 return args.ContainsKey("FaSave") ? (GarritixContextEngine)new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave(man, id, fa)
                                                   : new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg(man, id, fa);
             }
@@ -80,6 +88,12 @@ namespace RenlarexHost
             foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) container.Fill(kv.Key.Substring(10), kv.Value);
             // a list of the document print run given by its number (140: print start, position, invoice start, reports):
             // Belegdruck=1 makes the print context; InfodruckHandle=<n> IstPrepareInfoDruck=1 IstUebersetzung=1 CurrentTableItemIndex=<n>
+            // a document list given by its number whose name here is another list's (156): Proxy=AfterLoad|AfterDelete makes
+            // the document proxy's context after load/delete, Proxy=Beleg the plain document context (document delete)
+            if (args.TryGetValue("Proxy", out var proxy))
+                return proxy == "AfterLoad" ? new GarritixContextBelegProxyAfterLoad(man, id, beleg)
+                       : proxy == "AfterDelete" ? new GarritixContextBelegProxyAfterDelete(man, id, beleg)
+                       : (GarritixContextEngine)new GarritixContextBeleg(man, id, beleg);
             if (args.ContainsKey("Belegdruck"))
                 return new Renlarex.OfficeLine.Wawi.PrintEngine.GarritixContextBelegdruck(man, id, beleg, pos)
                 {
@@ -367,6 +381,9 @@ namespace RenlarexHost
         {
             if (ctx is GarritixContextBelegProxyServiceCall created && created.Beleg != null) beleg = created.Beleg; // a new document of the call (139)
             if (ctx is Renlarex.OfficeLine.Wawi.Inventur.GarritixContextBeforeInventurUebernahme iu && iu.Inventur.Errors.NumberOfErrors > 0) Console.WriteLine("Inventur errors:\n" + iu.Inventur.Errors.GetDescriptionSummary());
+            // a production order's errors (the handlers leave them in the order, 156)
+            var faBeleg = (ctx as Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg)?.Beleg ?? (ctx as Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave)?.Beleg;
+            if (faBeleg != null && faBeleg.Errors.Count > 0) Console.WriteLine("FA errors:\n" + faBeleg.Errors.GetDescriptionSummary());
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved");
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))

@@ -462,7 +462,8 @@ CREATE TABLE KHKIVBelegePositionen (
     PlatzId int NULL,
     Artikelnummer varchar(255) NULL,
     AuspraegungID int NULL,
-    Istbestand decimal(19,6) NULL
+    Istbestand decimal(19,6) NULL,
+    Position int NULL
 )
 GO
 CREATE TABLE ELBELORPpsRueckmeldungen (

@@ -167,7 +167,7 @@ namespace RenlarexHost
                                    .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
                             ?? new GarritixContextEngine(man, id);
                 foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
-                var ok = GarritixDefinitionManager.Fire(ctx);
+                var ok = man.ExecuteGARRITIX(id, ctx); // as the host fires it: the context gets the company and the list id
                 DocumentContexts.After(id, ctx, ok, beleg);
                 Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
                 // what the handlers left in the context's own objects

@@ -37,7 +37,8 @@ namespace SqlServerStandIn
             int pos = 0;
             bool control = false;
             var nodes = ParseList(code, ref pos, false, literals, ref control);
-            return control ? nodes : null;
+            // statements joined without semicolons (015's "DELETE … DELETE …"), which SQLite cannot run as one text
+            return control || (nodes.Count > 1 && code.IndexOf(';') < 0) ? nodes : null;
         }
 
         private static List<TSqlNode> ParseList(string code, ref int pos, bool inBlock, List<string> literals, ref bool control)

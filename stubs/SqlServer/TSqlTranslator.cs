@@ -111,6 +111,7 @@ namespace SqlServerStandIn
             code = RewriteForXmlPath(code);
             code = RewriteDecimalDivision(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
+            code = string.Join(";", code.Split(';').Select(RewriteDeleteFrom));
             if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
             if (CreateTable.IsMatch(code))
             {
@@ -208,6 +209,21 @@ namespace SqlServerStandIn
         private static readonly Regex JoinWord = new Regex(@"\b(?:(?:INNER|LEFT|RIGHT|FULL|CROSS)\s+)?(?:OUTER\s+)?JOIN\b", Opt);
 
         private static string Unbracket(string name) => name.Trim('[', ']');
+
+        private static readonly Regex DeleteFromJoin = new Regex(@"^(\s*)DELETE\s+(\[?\w+\]?)\s+FROM\s+(.*)$", Opt | RegexOptions.Singleline);
+
+        /// <summary>T-SQL's DELETE t FROM t [alias] JOIN u ON … WHERE … (015): DELETE FROM t WHERE rowid IN (SELECT alias.rowid FROM … WHERE …).</summary>
+        private static string RewriteDeleteFrom(string code)
+        {
+            var m = DeleteFromJoin.Match(code);
+            if (!m.Success) return code;
+            var target = Unbracket(m.Groups[2].Value);
+            var first = FirstFromItem.Match(m.Groups[3].Value);
+            var table = Unbracket(first.Groups[1].Value);
+            var alias = first.Groups[2].Success ? Unbracket(first.Groups[2].Value) : table;
+            if (!string.Equals(target, alias, StringComparison.OrdinalIgnoreCase) && !string.Equals(target, table, StringComparison.OrdinalIgnoreCase)) return code;
+            return m.Groups[1].Value + "DELETE FROM " + table + " WHERE rowid IN (SELECT " + alias + ".rowid FROM " + m.Groups[3].Value + ")";
+        }
 
         /// <summary>
         /// T-SQL's UPDATE t SET … FROM t [alias] JOIN u ON … WHERE …: SQLite may not name the updated table in FROM.
