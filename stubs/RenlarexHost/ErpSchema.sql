@@ -683,6 +683,8 @@ CREATE TABLE ELBELORAdressen (
     LieferPLZ varchar(255) NULL,
     LieferOrt varchar(255) NULL,
     LieferLand varchar(255) NULL,
+    Telefon varchar(255) NULL,
+    Mobilfunk varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Adresse, Mandant)
 )
@@ -728,6 +730,7 @@ CREATE TABLE ELBELORKontokorrent (
     Kreditlimit decimal(21,8) NULL,
     KostenStelle varchar(255) NULL,
     KostenTraeger varchar(255) NULL,
+    Referenznummer varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kto, Mandant)
 )

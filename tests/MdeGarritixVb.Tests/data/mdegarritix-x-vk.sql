@@ -4,6 +4,10 @@ DELETE FROM ELBELORKontokorrent WHERE Mandant = 1 AND Kto = 'D72000'
 GO
 INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode) VALUES ('D72000', 'D', 1, 'MUSTERMANN')
 GO
+DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VVA'
+GO
+INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, Lagerbuchung, LagerbuchungWirkung) VALUES ('VVA', 'Lieferschein', -1, -1)
+GO
 DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 7201
 GO
 INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, WKz) VALUES (1, 7201, 'VVA', 7201, '2026-12-18', 2026, 2026012, 'D72000', 'EUR')
