@@ -1,6 +1,7 @@
 // Stand-in for Microsoft SQL Server: splits a translated batch into statements and the T-SQL control flow
 // the project uses (IF [NOT] EXISTS(…) / IF (@@ROWCOUNT = 0), BEGIN … END, ELSE), which SQLite lacks.
 using System.Collections.Generic;
+using System.Linq;
 using System.Text.RegularExpressions;
 
 namespace SqlServerStandIn
@@ -38,7 +39,7 @@ namespace SqlServerStandIn
             bool control = false;
             var nodes = ParseList(code, ref pos, false, literals, ref control);
             // statements joined without semicolons (015's "DELETE … DELETE …"), which SQLite cannot run as one text
-            return control || (nodes.Count > 1 && code.IndexOf(';') < 0) ? nodes : null;
+            return control || (nodes.Count > 1 && code.IndexOf(';') < 0 && !nodes.OfType<TSqlStatement>().Any(n => TSqlTranslator.IsWord(n.Sql, 0, "WITH") || TSqlTranslator.IsWord(n.Sql, 0, "CREATE"))) ? nodes : null;
         }
 
         private static List<TSqlNode> ParseList(string code, ref int pos, bool inBlock, List<string> literals, ref bool control)

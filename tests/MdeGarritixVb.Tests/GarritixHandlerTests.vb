@@ -64,17 +64,20 @@ Public Class GarritixHandlerTests
 
     <Fact>
     Public Sub List166_a_released_document_can_no_longer_be_edited()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Dim ctx = AfterLoad(man)
             Assert.True(New belnetor.OfficeLine.Wawi.MDE.GARRITIX.GARRITIXHandler().Entry(ctx))
             Assert.False(ctx.IstBearbeitbar)
             Assert.Contains("bereits freigegeben", ctx.Errors.GetDescriptionSummary())
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub List166_a_document_on_a_handheld_is_refused_with_an_error()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Scalar(man, "UPDATE abaMdeBelege SET InBearbeitung = 'MDE01' WHERE MdeBelID = 2612190201")
             Dim ctx = AfterLoad(man)
             Call New belnetor.OfficeLine.Wawi.MDE.GARRITIX.GARRITIXHandler().Entry(ctx)
@@ -82,6 +85,7 @@ Public Class GarritixHandlerTests
             Assert.Equal(1, ctx.Errors.NumberOfErrors)
             Assert.Contains("in Bearbeitung", ctx.Errors.GetDescriptionSummary())
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>

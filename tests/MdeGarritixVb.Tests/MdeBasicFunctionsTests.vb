@@ -7,41 +7,48 @@ Public Class MdeBasicFunctionsTests
 
     <Fact>
     Public Sub ReadMdeFileInTable_stops_at_the_licence_of_mobile_capture()
-        Dim file = IO.Path.GetTempFileName()
-        IO.File.WriteAllLines(file, {"10MDE01", "30A-100;5", "99"})
-        Using man = Open()
+        Dim mdeFile = IO.Path.GetTempFileName()
+        IO.File.WriteAllLines(mdeFile, {"10MDE01", "30A-100;5", "99"})
+        Dim file = NewFile()
+        Using man = Open(file)
             Dim errors As ApplicationStateInfo = Nothing
-            Assert.False(MdeBasicFunctions.ReadMdeFileInTable(man, 7, "KOS", file, Nothing, errors))
+            Assert.False(MdeBasicFunctions.ReadMdeFileInTable(man, 7, "KOS", mdeFile, Nothing, errors))
             Assert.Contains("keine Lizenz", errors.GetDescriptionSummary())
         End Using
+        IO.File.Delete(mdeFile)
         IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Licence_check_refuses_and_only_the_own_computer_passes_the_device_check()
         Dim security = GetType(MdeBasicFunctions).Assembly.GetType("belnetor.OfficeLine.Wawi.MDE.Security")
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Dim errors As New ApplicationStateInfo
             Assert.False(CBool(security.GetMethod("Lizenzpruefung").Invoke(Nothing, {man, MdeEnum.SECURITY_APPS.SECURITY_APP_MDE_VK, Nothing, False, errors})))
             Assert.Contains("keine Lizenz", errors.GetDescriptionSummary())
             Assert.True(CBool(security.GetMethod("ValidateMdeDevice").Invoke(Nothing, {man, MdeEnum.SECURITY_APPS.SECURITY_APP_MDE_VK, Environment.MachineName, False, New ApplicationStateInfo})))
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Freight_note_of_a_delivery_writes_its_packing_list_header()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Dim helper As New MdeFrachtzettelHelper(man, 7201)
             helper.PrepareFrachtzettel()
             Assert.Equal(0, helper.Errors.Count)
             Assert.Equal("D72000", CStr(Scalar(man, "SELECT A0Empfaenger FROM obvetorMdePackliste WHERE BelID = 7201 AND JobID = " & helper.JobID)))
             Assert.Equal("Lieferschein", CStr(Scalar(man, "SELECT Belegart FROM obvetorMdePackliste WHERE BelID = 7201")))
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Stock_tolerance_takes_the_most_specific_definition()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Dim beleg As New MdeBeleg
             beleg.Initialize(man, 2026)
             Assert.True(beleg.Load("ERP", 0, 2612190201, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0))
@@ -51,30 +58,36 @@ Public Class MdeBasicFunctionsTests
                 Assert.Null(engine.GetToleranzItem("A-100", 0, MdeEnum.MdeToleranzModus.Keine))
             End Using
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Print_process_of_a_form_variant_outranks_the_general_one()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Assert.Equal(7302, MdeBasicFunctions.DruckprozessOL(man, "KOS", "VVA", 0, "B"))
             Assert.Equal(7301, MdeBasicFunctions.DruckprozessOL(man, "KOS", "VVA", 0, "A"))
             Assert.Equal(0, MdeBasicFunctions.DruckprozessOL(man, "PPS", "VVA", 0, "A"))
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Print_check_for_automatic_processing_wants_an_automatic_document_type()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Assert.True(MdeBasicFunctions.CheckDruckprozesse(man, False, New ApplicationStateInfo))
             Dim errors As New ApplicationStateInfo
             Assert.False(MdeBasicFunctions.CheckDruckprozesse(man, True, errors))
             Assert.Equal(1, errors.NumberOfErrors)
         End Using
+        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Transport_unit_is_created_once_and_closed()
-        Using man = Open()
+        Dim file = NewFile()
+        Using man = Open(file)
             Assert.True(MdeBasicFunctions.TransporteinheitErstellen(man, "NTE-7001", 7101, "HH-AB-1", "Meier", New ApplicationStateInfo))
             Dim errors As New ApplicationStateInfo
             Assert.False(MdeBasicFunctions.TransporteinheitErstellen(man, "NTE-7001", 0, "", "", errors))
@@ -83,6 +96,7 @@ Public Class MdeBasicFunctionsTests
             Assert.Equal(DateTime.Today, CDate(Scalar(man, "SELECT GeschlossenDatum FROM abaTransporteinheiten WHERE Transporteinheit = 'NTE-7001'")))
             Assert.Equal("Meier", CStr(Scalar(man, "SELECT Fahrer FROM abaTransporteinheiten WHERE Transporteinheit = 'NTE-7001'")))
         End Using
+        IO.File.Delete(file)
     End Sub
 
 End Class
