@@ -48,18 +48,3 @@ CREATE TABLE abaMdeVKBelege (
 )
 GO
 
--- 015 (MDE target documents): release settings per MDE document type and article / article group
--- (MdeBelegart.InitSollbelegDetails; Kennzeichen '*' = every type).
-CREATE TABLE quateLixBelegartenFreigabeEinstellungenArtikel (
-    ID int NOT NULL,
-    Mandant smallint NOT NULL,
-    Kennzeichen varchar(255) NULL,
-    Artikelnummer varchar(255) NULL,
-    AuspraegungId int NULL,
-    Artikelgruppe varchar(255) NULL,
-    Modus int NULL,
-    Aktiv smallint NULL,
-    Kommentar varchar(255) NULL,
-    PRIMARY KEY (Mandant, ID)
-)
-GO
