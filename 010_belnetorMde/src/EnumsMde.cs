@@ -53,7 +53,10 @@ namespace belnetor.Mde
         Blank = Standard,
         History = Historie,
         // name of the MDE jobs (076): no copy before deleting
-        All = None
+        All = None,
+        // names of 077: the live tables a document is read from; the archive copy before deleting
+        InUse = Standard,
+        Archive = Archiv
     }
 
     public static class UserFields
@@ -121,7 +124,12 @@ namespace belnetor.Mde
         Fertigmeldung = MdeStuecklistenTypPpsRessourcenliste,
         Rigid = MdeStuecklistenTypProduktion,
         Kopf = MdeStuecklistenTypProduktion,
-        AbgangAlleKomponenten = MdeStuecklistenTypHandel
+        AbgangAlleKomponenten = MdeStuecklistenTypHandel,
+        // names of 077 (the tree view)
+        KeineStuecklistern = MdeStuecklistenTypKeineStueckliste,
+        Produktionsstueckliste = MdeStuecklistenTypProduktion,
+        Handelsstueckliste = MdeStuecklistenTypHandel,
+        PPSRessourcenliste = MdeStuecklistenTypPpsRessourcenliste
     }
 
     /// <summary>
@@ -451,7 +459,9 @@ namespace belnetor.Mde
         // names of 078 that VerbundCreator / OnlineProduktionPps tell apart from the lines above
         MasterPalZielLBPos = 1005,
         MasterBetrag = 1006,
-        AutomatischeRm = 3003
+        AutomatischeRm = 3003,
+        // name of 077 (the tree view)
+        InventurLeererLagerplatz = InventurEmptyLagerplatz
     }
 
     /// <summary>
@@ -497,6 +507,11 @@ namespace belnetor.Mde
         // names of 074 (images of sales / purchase documents)
         Verkaufsbeleg = Verkauf,
         Einkaufsbeleg = Einkauf,
+        // names of 077 (AppLibShowPicture: the kind of a picture's sub id), values of their own
+        MdeBelegPosition = 10,
+        MdeBelegPositionCharge = 11,
+        LGBewID = 12,
+        RueckmeldungID = 13
     }
 
     /// <summary>

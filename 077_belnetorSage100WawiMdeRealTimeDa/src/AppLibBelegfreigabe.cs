@@ -14,7 +14,7 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData
     using belnetor.Sage100.Wawi.Mde.Freigabe;
     using Renlarex.OfficeLine.Wawi.Tools;
     using belnetor.Sage100.Wawi.Mde.Freigabe.Helpers;
-    using belnetor.Sage100.Integration.Telrirel.EngineExtensions.Extensions;
+    using Renlarex.Core.Data;
 
     /// <summary>
     /// Entry point for the capture-approval functions, selected by FunctionName; parameters come in

@@ -192,12 +192,19 @@ namespace RenlarexHost
             var prms = new NamedParameters();
             // a value [a|b|…] is a list parameter (the selected rows): its items are the parameter's ValueList (JSON stays text)
             prms.AddRange(Pairs(args.Skip(1)).Select(kv => kv.Value != null && kv.Value.StartsWith("[") && kv.Value.EndsWith("]") && kv.Value.IndexOfAny(new[] { '{', '"' }) < 0
-                ? new NamedParameter(kv.Key, kv.Value.Substring(1, kv.Value.Length - 2)) { ValueList = kv.Value.Substring(1, kv.Value.Length - 2).Split('|').Select(v => new NamedParameter(kv.Key, v)).ToList() }
+                ? new NamedParameter(kv.Key, kv.Value.Substring(1, kv.Value.Length - 2)) { ValueList = ToParameters(kv.Value.Substring(1, kv.Value.Length - 2).Split('|').Select(v => new NamedParameter(kv.Key, v))) }
                 : new NamedParameter(kv.Key, kv.Value)));
             var result = ((MacroProcessBase)Activator.CreateInstance(type)).Run(man, prms, out var cancel, out var msg);
             Console.WriteLine("macro " + args[0] + (cancel ? " cancelled: " + msg : " done"));
             foreach (var p in result ?? new NamedParameters()) Console.WriteLine("  " + p.Name + " = " + p.Value);
             return cancel ? 3 : 0;
+        }
+
+        private static NamedParameters ToParameters(IEnumerable<NamedParameter> items)
+        {
+            var r = new NamedParameters();
+            r.AddRange(items);
+            return r;
         }
 
         private static int RunCall(Mandant man, List<Assembly> assemblies, List<string> args)

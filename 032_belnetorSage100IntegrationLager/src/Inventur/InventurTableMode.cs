@@ -8,6 +8,9 @@ namespace belnetor.Sage100.Integration.Lager.Inventur
     {
         None = 0,
         Standard = 1,
-        Historie = 2
+        Historie = 2,
+        // names of 077: the history as archive; the count list opened for the devices (its live table, with no stock refresh)
+        Archiv = Historie,
+        Protocol = 3
     }
 }

@@ -30,6 +30,16 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
             return belegart != null && ConversionHelper.ToBoolean(Expression.GetParameter(belegart.Command, "NegatePositionen"));
         }
 
+        /// <summary>
+        /// Imports an MDE document type from the templates (abaMdeBelegartenTemplate) into abaMdeBelegarten (077's template
+        /// import); a type that stands already is overwritten, a type without a template fails with ErrorInitBelegart.
+        /// </summary>
+        public static void ImportMdeBelegart(Mandant man, string mdeBelegkennzeichen)
+        {
+            var vorlage = MdeBelegartData.Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), mdeBelegkennzeichen, false, "abaMdeBelegartenTemplate");
+            MdeBelegartData.Save(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), vorlage);
+        }
+
         public static GesamtFmConfig GetGesamtFmConfig(Mandant man, MdeBelegart belegart, DateTime? belegdatum)
             => new GesamtFmConfig(man) { DatumGesamtfertigmeldung = belegdatum ?? DateTime.Today };
     }

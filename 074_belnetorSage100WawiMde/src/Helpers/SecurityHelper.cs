@@ -30,6 +30,11 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
             return license != null && license.bValidate(ref addIn, true, ref licErrors);
         }
 
+        /// <summary>The licence edit of the app (077's licence call): the licence library's edit; failures are written into errors.</summary>
+        public static void LicEdit(Mandant man, ApplicationStateInfo errors, string securityAppName, SecurityParameter.SecurityApps securityAppId)
+            => Integration.Security.LicenseEdit(man, (short)securityAppId, securityAppName, SecurityParameter.SecurityAppRevision,
+                false, SecurityParameter.SecurityAppSupportsLightVersion, errors);
+
         /// <summary>Once per company: the capture users' plain passwords (Password) are stored encrypted (Passwort).</summary>
         public static void EncryptMdeUser(Mandant man)
         {

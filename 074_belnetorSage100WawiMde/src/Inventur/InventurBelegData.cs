@@ -39,6 +39,14 @@ namespace belnetor.Sage100.Integration.Lager.Inventur
             return item;
         }
 
+        /// <summary>The count lists of the company not yet posted (IstVerbucht not set), with their user-defined fields.</summary>
+        public static System.Collections.Generic.IEnumerable<InventurBelegItem> GetUnverarbeitet(Mandant mandant, bool readUncommitted)
+        {
+            var ids = mandant.MainDevice.RealConnection().Query<int>("select ZaehllisteID from KHKIVBelege where Mandant = @Mandant and isnull(IstVerbucht, 0) = 0 order by ZaehllisteID",
+                new { Mandant = mandant.Id }, mandant.MainDevice.RealTransaction()).ToList();
+            return ids.Select(id => Get(mandant, id, InventurTableMode.Standard, readUncommitted)).ToList();
+        }
+
         /// <summary>Writes the user-defined fields of the count list head.</summary>
         public static void Save(Mandant mandant, InventurBelegItem item, InventurTableMode tableMode, bool readUncommitted)
         {

@@ -49,6 +49,9 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
             ConnID = connId;
         }
 
+        /// <summary>The builder of the picking-store screen's position edits (077), which name no connection.</summary>
+        public MdeBuildFreigabeKommLager(Mandant man) : this(man, 0) { }
+
         /// <summary>
         /// Errors is reset first, so it holds only the outcome of this one settings record.
         /// </summary>
@@ -190,6 +193,29 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
                     var items = MdeKommLagerData.Get(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), GetKey(recordKey));
                     foreach (var item in items)
                         MdeKommLagerData.Delete(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), item.ID);
+                }
+            }
+            catch (Exception exc)
+            {
+                Errors.AppendException(exc);
+            }
+        }
+
+        /// <summary>
+        /// Sets the quantity (base unit, the stock quantity with it) and the memo of the prepared positions of
+        /// the key (077's MdeKommLagerChangePos); a failure ends up in Errors.
+        /// </summary>
+        public void ChangePreparedPosition(string recordKey, decimal mengeBasis, string infoText)
+        {
+            try
+            {
+                foreach (var item in MdeKommLagerData.Get(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), GetKey(recordKey)))
+                {
+                    var artikel = ArtikelData.Get(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), Mandant.Id, item.Artikelnummer, true);
+                    item.MengeBasis = mengeBasis;
+                    item.MengeLager = new MengenCalculator(artikel).GetMenge(mengeBasis, belnetor.Shared.FromSage.ArtikelMengenart.lagerbewegung, false);
+                    MdeKommLagerData.Save(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), item);
+                    UpdateMemo(item, infoText);
                 }
             }
             catch (Exception exc)

@@ -732,7 +732,7 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.BusinessProcesses
                         // Any reference type other than "EK" is treated as sales. A null
                         // ReferenzTyp throws here.
                         var erfArt = posRef.ReferenzTyp.ToUpper() == "EK" ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf;
-                        var vp = AbfVorgangData
+                        var vp = TelrirelVorgangData
                             .GetVorgangPositionsByVorPosId(Mandant, erfArt, posRef.VorPosID.GetValueOrDefault())
                             .FirstOrDefault();
                         var vorgangID = vp?.VorID;

@@ -1,4 +1,5 @@
 using belnetor.Mde;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Integration.Lager;
 using belnetor.Sage100.Wawi.Mde.Helpers;
@@ -17,6 +18,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
+using ArtikelData = belnetor.Shared.Data.ArtikelData;
 
 namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
 {
@@ -457,9 +459,9 @@ where pp.Mandant = @Mandant AND p.PalID = @palId";
                     {
                         ChargenPosition chargenPos = null;
                         if (this.BelegartLagerbewegungsrichtung >= 0)
-                            assi.LagerData.ChargenZugang.TryAdd(c, lagerPosNew.PlatzHandle, lagerPosNew.Kurzbezeichnung, ref chargenPos);
+                            assi.LagerData.ChargenZugang.TryAdd(c, lagerPosNew.PlatzHandle, lagerPosNew.Kurzbezeichnung, out chargenPos);
                         else
-                            assi.LagerData.ChargenEntnahme.TryAdd(c, lagerPosNew.PlatzHandle, lagerPosNew.Kurzbezeichnung, ref chargenPos);
+                            assi.LagerData.ChargenEntnahme.TryAdd(c, lagerPosNew.PlatzHandle, lagerPosNew.Kurzbezeichnung, out chargenPos);
                     });
 
                 }

@@ -9,6 +9,7 @@ using Renlarex.Shared.RealTimeData.Common.Exceptions;
 using belnetor.Sage100.RealTimeData.DataServices;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Shared.FromSage;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
 {

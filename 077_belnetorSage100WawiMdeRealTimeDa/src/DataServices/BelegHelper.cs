@@ -1,6 +1,5 @@
 using belnetor.Mde;
 using belnetor.Sage100.Integration.Lager;
-using belnetor.Sage100.Wawi.Mde.Freigabe.Data.Const;
 using belnetor.Shared.Data;
 using belnetor.Shared.FromSage;
 using Renlarex.Core.Data;
@@ -13,6 +12,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using belnetor.Sage100.Integration.Data;
+using ArtikelMengenart = belnetor.Shared.FromSage.ArtikelMengenart;
 
 namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
 {

@@ -15,6 +15,7 @@ using Renlarex.Shared.RealTimeData.Common.Utilities;
 using Renlarex.Shared.SData;
 using Renlarex.Shared.SData.Syndication;
 using belnetor.Sage100.Wawi.Mde.Helpers;
+using DataServiceHelper = belnetor.Sage100.RealTimeData.DataServices.DataServiceHelper;
 
 namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
 {

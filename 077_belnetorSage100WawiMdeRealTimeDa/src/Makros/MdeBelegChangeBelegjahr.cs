@@ -1,6 +1,6 @@
 using belnetor.Mde;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Integration.Lager.Provider.Interface;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;

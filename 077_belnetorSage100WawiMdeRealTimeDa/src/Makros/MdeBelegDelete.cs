@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using belnetor.Mde;
 using belnetor.Sage100.Integration.Data;
-using belnetor.Sage100.Wawi.Integration;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using Renlarex.Core.Data;
 using Renlarex.Core.Tools;

@@ -1,4 +1,5 @@
 using belnetor.Mde;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 using belnetor.Sage100.Wawi.Mde.Helpers;
 using Renlarex.Core.Data;

@@ -43,7 +43,7 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.Makros
                 {
                     // An unknown code stops the loop; the types updated before it stay changed in
                     // the transaction, and the macro is cancelled.
-                    var belegart = MdeBelegartData.Get(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), v.Value.FormatUnQuoted(), false, "quateLixBelegarten")
+                    var belegart = MdeBelegartData.Get(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), v.Value.FormatUnQuoted(), false, "abaMdeBelegarten")
                     ?? throw new OfficeLineException("MDE-Belegart ist nicht gesetzt.");
                     belegart.DruckZielPalettenetikettModus = parameterDruckZielVeModus;
                     MdeBelegartData.UpdateDruckZielPalettenetikettModus(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), belegart);

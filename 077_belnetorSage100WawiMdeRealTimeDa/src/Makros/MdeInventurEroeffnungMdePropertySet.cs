@@ -6,6 +6,8 @@ using belnetor.Sage100.Wawi.Mde;
 
 using belnetor.Mde;
 using belnetor.Sage100.Integration.Lager;
+using belnetor.Sage100.Integration.Lager.Inventur;
+using InventurManager = belnetor.Sage100.Wawi.Mde.Inventur.InventurManager;
 
 using Renlarex.Shared.RealTimeData.Common;
 

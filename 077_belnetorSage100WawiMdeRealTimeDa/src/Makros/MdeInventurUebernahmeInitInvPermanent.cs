@@ -7,7 +7,6 @@ using belnetor.Sage100.Integration.Lager.Inventur;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
-using belnetor.Sage100.Wawi.Integration;
 using belnetor.Sage100.Wawi.Mde.Inventur;
 using belnetor.Mde;
 using belnetor.Sage100.Wawi.Mde.Helpers;

@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using belnetor.Mde;
-using belnetor.Mde.Helpers;
 using belnetor.Sage100.Wawi.Mde.Freigabe.Builders;
 using Renlarex.Shared.RealTimeData.Common;
 using Renlarex.Core.Data;

@@ -4,6 +4,7 @@ using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
 using belnetor.Mde;
+using belnetor.Sage100.Integration;
 using belnetor.Sage100.Integration.Data;
 
 

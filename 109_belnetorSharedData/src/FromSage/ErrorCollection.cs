@@ -22,6 +22,8 @@ namespace belnetor.Shared.FromSage
         public int CountWarnings => this.Count(e => e.IsWarning);
 
         public string GetErrorsDescriptionSummary() => string.Join(Environment.NewLine, this.Where(e => !e.IsWarning).Select(e => e.Desctioption));
+        /// <summary>The descriptions of errors and warnings (077), as ApplicationStateInfo's summary.</summary>
+        public string GetDescriptionSummary() => string.Join(Environment.NewLine, this.Select(e => e.Desctioption));
         public string GetWarningsDescriptionSummary() => string.Join(Environment.NewLine, this.Where(e => e.IsWarning).Select(e => e.Desctioption));
 
         // members the MDE builders (074) call, in the host ErrorCollection's form

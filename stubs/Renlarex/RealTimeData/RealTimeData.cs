@@ -45,7 +45,8 @@ namespace Renlarex.Shared.RealTimeData.Common
 {
     using Renlarex.Shared.RealTimeData.Common.Enumerations;
 
-    public class NamedParameter
+    /// <summary>A named parameter: a container keyed by its name (the macros read the parameters as a container set).</summary>
+    public class NamedParameter : Renlarex.Core.Data.DataContainer
     {
         public NamedParameter() { }
 
@@ -64,23 +65,21 @@ namespace Renlarex.Shared.RealTimeData.Common
             : value is DateTime d ? d.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
 
-        public string Name { get; set; }
-        /// <summary>The parameter's name as the AppDesigner keys it (the same as Name).</summary>
-        public string KeyValue { get => Name; set => Name = value; }
+        /// <summary>The parameter's name: the container's key, as the AppDesigner keys it.</summary>
+        public string Name { get => KeyValue; set => KeyValue = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
         /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each.</summary>
-        public List<NamedParameter> ValueList { get; set; } = new List<NamedParameter>();
+        public NamedParameters ValueList { get; set; } = new NamedParameters();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
     }
 
-    public class NamedParameters : List<NamedParameter>
+    public class NamedParameters : Renlarex.Core.Data.DataContainerSet<NamedParameter>
     {
-        /// <summary>The parameter of that name (case-insensitive), null when there is none.</summary>
         public bool Remove(string name) => RemoveAll(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase)) > 0;
-        public NamedParameter TryGetItem(string name) => this.FirstOrDefault(p => string.Equals(p.Name, name, StringComparison.OrdinalIgnoreCase));
+        public new void Add(NamedParameter parameter) => base.Add(parameter);
         public NamedParameter FromName(string name) => TryGetItem(name);
         // the form of the batch analyses (089): the parameter of that name, an error when there is none
         public NamedParameter GetItemEx(string name) => TryGetItem(name) ?? throw new System.ArgumentException("Parameter '" + name + "' nicht vorhanden.");

@@ -49,6 +49,12 @@ namespace Renlarex.Core.Data
             if (type == typeof(bool)) return (T)(object)Renlarex.Core.Tools.ConversionHelper.ToBoolean(v);
             return (T)Convert.ChangeType(v, type, System.Globalization.CultureInfo.InvariantCulture);
         }
+        /// <summary>The field value converted to the type; null when the field is missing or null (077's capture screen).</summary>
+        public object GetValue(string name, Type type)
+        {
+            if (!_fields.TryGetValue(name, out var v) || v == null || v is DBNull) return null;
+            return type.IsInstanceOfType(v) ? v : Convert.ChangeType(v, Nullable.GetUnderlyingType(type) ?? type, System.Globalization.CultureInfo.InvariantCulture);
+        }
         // the typed reads of the conditions' RealTimeData (069)
         public short GetInt16(string name) => GetValue<short>(name);
         public int GetInt32(string name) => GetValue<int>(name);

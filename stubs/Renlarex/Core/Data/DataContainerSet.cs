@@ -16,6 +16,9 @@ namespace Renlarex.Core.Data
         /// <summary>Removes the containers that match (063).</summary>
         public int Remove(System.Predicate<T> match) => RemoveAll(match);
 
+        /// <summary>The container of that key (case-insensitive), null when there is none (077 reads its macro parameters so).</summary>
+        public T TryGetItem(string key) => Find(c => string.Equals(c.KeyValue, key, System.StringComparison.OrdinalIgnoreCase));
+
         /// <summary>The same containers as an untyped set (069 stores its typed child set as one).</summary>
         public static implicit operator DataContainerSet(DataContainerSet<T> set)
         {

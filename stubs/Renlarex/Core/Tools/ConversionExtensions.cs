@@ -24,5 +24,7 @@ namespace Renlarex.Core.Tools
         /// <summary>The value as text (053 calls the plain form by this name).</summary>
         public static string ToString1(this object value) => ConversionHelper.ToString(value);
         public static byte ToByte(this object value) => ConversionHelper.ToByte(value);
+        /// <summary>The enum member of the value's number (077's release modes).</summary>
+        public static T ToEnum<T>(this object value) where T : struct => (T)System.Enum.ToObject(typeof(T), ConversionHelper.ToInt32(value));
     }
 }

@@ -10,6 +10,9 @@ namespace Renlarex.OfficeLine.Engine
         // the variant text with the article's matchcode (097)
         wartMitMatchcode = 3,
         // name of 021 (the matchcode of a feedback article): the variant's short description
-        Description = Kurztext
+        Description = Kurztext,
+        // names of 077: the default text (as the one-argument form asks for); short and long text
+        Default = Kurztext,
+        Beide = 4
     }
 }
