@@ -113,6 +113,14 @@ namespace RenlarexHost
             var list = new List<Assembly>();
             foreach (var f in files ?? Enumerable.Empty<string>())
             {
+                // a library beside the plug-in in another version than the one asked for (a resource reader named by
+                // its version, 033's form) is taken from the plug-in's folder, as the host's probing does
+                var dir = Path.GetDirectoryName(Path.GetFullPath(f));
+                AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
+                {
+                    var beside = Path.Combine(dir, new AssemblyName(e.Name).Name + ".dll");
+                    return File.Exists(beside) ? Assembly.LoadFrom(beside) : null;
+                };
                 var asm = Assembly.LoadFrom(Path.GetFullPath(f));
                 list.Add(asm);
                 foreach (var t in Types(asm).Where(t => typeof(IGarritixCallback).IsAssignableFrom(t) && !t.IsAbstract && t.GetConstructor(Type.EmptyTypes) != null))

@@ -190,21 +190,20 @@ namespace RenlarexHost
             var type = Find(assemblies, typeof(MacroProcessBase)).OrderBy(t => string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase) ? 0 : 1).FirstOrDefault(t => string.Equals(MacroName(t), args[0], StringComparison.OrdinalIgnoreCase) || string.Equals(t.Name, args[0], StringComparison.OrdinalIgnoreCase))
                        ?? throw new ArgumentException("no macro " + args[0]);
             var prms = new NamedParameters();
-            // a value [a|b|…] is a list parameter (the selected rows): its items are the parameter's ValueList (JSON stays text)
-            prms.AddRange(Pairs(args.Skip(1)).Select(kv => kv.Value != null && kv.Value.StartsWith("[") && kv.Value.EndsWith("]") && kv.Value.IndexOfAny(new[] { '{', '"' }) < 0
-                ? new NamedParameter(kv.Key, kv.Value.Substring(1, kv.Value.Length - 2)) { ValueList = ToParameters(kv.Value.Substring(1, kv.Value.Length - 2).Split('|').Select(v => new NamedParameter(kv.Key, v))) }
-                : new NamedParameter(kv.Key, kv.Value)));
+            prms.AddRange(Pairs(args.Skip(1)).Select(kv => Parameter(kv.Key, kv.Value)));
             var result = ((MacroProcessBase)Activator.CreateInstance(type)).Run(man, prms, out var cancel, out var msg);
             Console.WriteLine("macro " + args[0] + (cancel ? " cancelled: " + msg : " done"));
             foreach (var p in result ?? new NamedParameters()) Console.WriteLine("  " + p.Name + " = " + p.Value);
             return cancel ? 3 : 0;
         }
 
-        private static NamedParameters ToParameters(IEnumerable<NamedParameter> items)
+        // a value [a|b|…] is a list parameter (the selected rows): its items are the parameter's ValueList (JSON stays text)
+        private static NamedParameter Parameter(string name, string value)
         {
-            var r = new NamedParameters();
-            r.AddRange(items);
-            return r;
+            if (value == null || !value.StartsWith("[") || !value.EndsWith("]") || value.IndexOfAny(new[] { '{', '"' }) >= 0) return new NamedParameter(name, value);
+            var p = new NamedParameter(name, value.Substring(1, value.Length - 2));
+            p.ValueList.AddRange(p.Value.Split('|').Select(v => new NamedParameter(name, v)));
+            return p;
         }
 
         private static int RunCall(Mandant man, List<Assembly> assemblies, List<string> args)
@@ -247,7 +246,7 @@ namespace RenlarexHost
             // ParentKey1…6=value: the drill-down keys; Service.<name>=value: the service parameters; the others: custom parameters
             var pairs = Pairs(args.Skip(1));
             var prms = new NamedParameters();
-            prms.AddRange(pairs.Where(kv => !kv.Key.StartsWith("ParentKey", StringComparison.OrdinalIgnoreCase) && !kv.Key.StartsWith("Service.", StringComparison.OrdinalIgnoreCase)).Select(kv => new NamedParameter(kv.Key, kv.Value)));
+            prms.AddRange(pairs.Where(kv => !kv.Key.StartsWith("ParentKey", StringComparison.OrdinalIgnoreCase) && !kv.Key.StartsWith("Service.", StringComparison.OrdinalIgnoreCase)).Select(kv => Parameter(kv.Key, kv.Value)));
             Renlarex.Shared.RealTimeData.Common.DrilldownInformation drilldown = null;
             foreach (var kv in pairs.Where(kv => kv.Key.StartsWith("ParentKey", StringComparison.OrdinalIgnoreCase)))
             {

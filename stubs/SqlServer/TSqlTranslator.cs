@@ -69,6 +69,8 @@ namespace SqlServerStandIn
         private static readonly Regex ForXmlPath = new Regex(@"\bFOR\s+XML\s+PATH\s*\(\s*" + Mark + @"\d+" + Mark + @"\s*\)", Opt);
         private static readonly Regex SelectWord = new Regex(@"\bSELECT\b", Opt);
         private static readonly Regex SelectItemAlias = new Regex(@"^(\s*(?:DISTINCT\s+)?)(\[?[A-Za-z_]\w*\]?)\s*=(?![=<>])\s*(.+?)\s*$", Opt | RegexOptions.Singleline);
+        // a binary constant 0x89AB… (a picture in a seed): SQLite's blob literal X'89AB…'
+        private static readonly Regex BinaryLiteral = new Regex(@"(?<![\w.@$#])0x([0-9A-Fa-f]+)\b", Opt);
         private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
 
         /// <summary>Translates one T-SQL batch (one or more statements) into SQLite SQL.</summary>
@@ -79,6 +81,7 @@ namespace SqlServerStandIn
             var code = Protect(sql, literals);
             for (int i = 0; i < literals.Count; i++) literals[i] = CanonicalDate(literals[i]);
 
+            code = BinaryLiteral.Replace(code, m => "X'" + (m.Groups[1].Value.Length % 2 == 1 ? "0" : "") + m.Groups[1].Value + "'");
             code = GluedNumber.Replace(code, "$1 ");
             code = string.Join(";", code.Split(';').Select(st => InsertOutput.Replace(st, m => m.Groups[1].Value + " " + m.Groups[3].Value + " RETURNING " + Regex.Replace(m.Groups[2].Value, @"\binserted\.", "", Opt))));
             code = TableHints.Replace(code, "");
