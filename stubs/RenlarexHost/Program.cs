@@ -201,9 +201,9 @@ namespace RenlarexHost
         private static NamedParameter Parameter(string name, string value)
         {
             if (value == null || !value.StartsWith("[") || !value.EndsWith("]") || value.IndexOfAny(new[] { '{', '"' }) >= 0) return new NamedParameter(name, value);
-            var p = new NamedParameter(name, value.Substring(1, value.Length - 2));
-            p.ValueList.AddRange(p.Value.Split('|').Select(v => new NamedParameter(name, v)));
-            return p;
+            var items = new NamedParameters();
+            items.AddRange(value.Substring(1, value.Length - 2).Split('|').Select(v => new NamedParameter(name, v)));
+            return new NamedParameter(name, value.Substring(1, value.Length - 2)) { ValueList = items };
         }
 
         private static int RunCall(Mandant man, List<Assembly> assemblies, List<string> args)

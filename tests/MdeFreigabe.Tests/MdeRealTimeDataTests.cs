@@ -12,7 +12,7 @@ using Xunit;
 
 namespace MdeFreigabe.Tests
 {
-    /// <summary>077's RealTimeData macros and the tree view (MDE-14…19, 22), started as the host starts them, on the
+    /// <summary>077's RealTimeData macros, the capture screen's data and the tree view (MDE-14…19, 22, 23), started as the host starts them, on the
     /// seeds mdefreigabe-seed.sql, mde-rtd-seed.sql and the stock seed of Lager.Tests.</summary>
     public class MdeRealTimeDataTests : IDisposable
     {
@@ -33,7 +33,12 @@ namespace MdeFreigabe.Tests
             {
                 var i = pair.IndexOf('=');
                 var p = new NamedParameter(pair.Substring(0, i), pair.Substring(i + 1).Trim('[', ']'));
-                if (i + 1 < pair.Length && pair[i + 1] == '[') p.ValueList.AddRange(p.Value.Split('|').Select(v => new NamedParameter(p.Name, v)));
+                if (i + 1 < pair.Length && pair[i + 1] == '[')
+                {
+                    var items = new NamedParameters();
+                    items.AddRange(p.Value.Split('|').Select(v => new NamedParameter(p.Name, v)));
+                    p.ValueList = items;
+                }
                 prms.Add(p);
             }
             return prms;
@@ -228,6 +233,19 @@ namespace MdeFreigabe.Tests
 
                 Run<MdeInventurUebernahmeExecute>(man, out msg, "belnetorMdeInventurZaehllistenIDs=1", "belnetorMdeInventurPermanenteInvClose=0", "_historie=-1");
                 Assert.Equal(1, conn.ExecuteScalar<int>("SELECT COUNT(*) FROM KHKIVBelegeHistorie WHERE Zaehlliste = 'Z-2026-1'"));
+            }
+        }
+
+        [Fact]
+        public void Capture_screen_loads_the_document_into_its_container()
+        {
+            using (var man = Open())
+            using (var handler = new belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices.BelegHandler(man))
+            {
+                var container = handler.Load("5:MDE02:2612170001", 0, 2026);
+                Assert.Equal("LS", container["MdeBelegkennzeichen"]);
+                Assert.Equal("D10001", container["Empfaenger"]);
+                Assert.Equal("Artikel A-999 unbekannt", container["MdeFehler"]);
             }
         }
 

@@ -69,8 +69,14 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string Name { get => KeyValue; set => KeyValue = value; }
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
-        /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each.</summary>
-        public NamedParameters ValueList { get; set; } = new NamedParameters();
+        /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each; a parameter given with
+        /// a value only is a list of that one value (077's capture screen reads its record key so).</summary>
+        public NamedParameters ValueList
+        {
+            get => _valueList.Count > 0 || Value == null ? _valueList : new NamedParameters { new NamedParameter(Name, Value) };
+            set => _valueList = value ?? new NamedParameters();
+        }
+        private NamedParameters _valueList = new NamedParameters();
         public int GetInt32() => Renlarex.Core.Tools.ConversionHelper.ToInt32(Value);
 
         public override string ToString() => Name + "=" + Value;
