@@ -1113,7 +1113,7 @@ Public Class SqlPps
         sb.Append("	AND ELBELORPpsFaBelegeBedarfverursacher.Verursachertyp = 70")
         sb.Append("	AND ELBELORPpsFaBelegeBedarfverursacher.Mandant = ELBELORPpsFaBelege.Mandant")
         sb.Append("	AND ELBELORPpsFaBelegeBedarfverursacher.BelID = ELBELORPpsFaBelege.BelID")
-        sb.Append(" ORDER BY VerursacherID")
+        sb.Append(" ORDER BY ELBELORPpsFaBelegeBedarfverursacher.VerursacherID")
         sb.Append(" FOR XML PATH('')")
         sb.Append("), 1, 1, '')")
         sb.Append(" ) AS VerursacherProduktion")

@@ -3399,6 +3399,7 @@ CREATE TABLE ELBELORIFAuftraege (
     Bezeichnung1 varchar(255) NULL,
     MengeBasis decimal(21,8) NULL,
     MengeBasisEinheit varchar(255) NULL,
+    Liefertermin datetime NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO

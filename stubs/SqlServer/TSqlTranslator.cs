@@ -66,6 +66,7 @@ namespace SqlServerStandIn
         private static readonly Regex RightColumnOperand = new Regex(@"^\s*(?:(?:MIN|MAX|SUM|AVG)\s*\(|[A-Za-z_]\w*\.\[?\w+\]?)", Opt);
         private static readonly Regex LeftAggregate = new Regex(@"\b(?:MIN|MAX|SUM|AVG)\s*$", Opt);
         private static readonly Regex LeftColumn = new Regex(@"\b[A-Za-z_]\w*\.\[?\w+\]?\s*$", Opt);
+        private static readonly Regex TextAlias = new Regex(@"\bAS\s*(?:""text\(\)""|\[text\(\)\])\s*$", Opt);
         private static readonly Regex ForXmlPath = new Regex(@"\bFOR\s+XML\s+PATH\s*\(\s*" + Mark + @"\d+" + Mark + @"\s*\)", Opt);
         private static readonly Regex SelectWord = new Regex(@"\bSELECT\b", Opt);
         private static readonly Regex SelectItemAlias = new Regex(@"^(\s*(?:DISTINCT\s+)?)(\[?[A-Za-z_]\w*\]?)\s*=(?![=<>])\s*(.+?)\s*$", Opt | RegexOptions.Singleline);
@@ -311,7 +312,9 @@ namespace SqlServerStandIn
                 int from = sel.Success ? TopLevelWord(code.Substring(0, m.Index), open + 1 + sel.Length, "FROM") : -1;
                 if (from < 0) return code.Remove(m.Index, m.Length);
                 int listStart = open + 1 + sel.Length;
-                code = code.Substring(0, listStart) + " group_concat(" + code.Substring(listStart, from - listStart).Trim() + ", '') "
+                // several columns (each named "text()" or [text()]) are written one after the other
+                var items = SplitArgs(code.Substring(listStart, from - listStart) + ")", 0, out _).Select(c => TextAlias.Replace(c, "").Trim());
+                code = code.Substring(0, listStart) + " group_concat(" + string.Join(" + ", items) + ", '') "
                        + code.Substring(from, m.Index - from) + code.Substring(m.Index + m.Length);
             }
         }

@@ -50,4 +50,31 @@ Public Class PpsJobTests
         End Using
     End Sub
 
+    ' VPPS-03: FA 1201's sub-orders 1202 and 1203 (M-200) are collected and marked for merging; the merged order is asked of the
+    ' host (PPSIntegration.CreateFertigungsauftrag), which without the PPS module builds none: no order is added, both stay as they are.
+    <Fact>
+    Public Sub MergeOfSubOrdersStopsAtPpsModule()
+        Using man = Open(_file)
+            Dim fa As New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man)
+            Assert.True(fa.Load(1201))
+            Dim anzahl = CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelege WHERE Mandant = 1"))
+            Using merge As New AutoFaZusammenfassen(man, fa)
+                merge.Execute()
+                Assert.Equal(0, merge.Errors.Count)
+            End Using
+            Assert.Equal(anzahl, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelege WHERE Mandant = 1")))
+            Assert.Equal(10D, CDec(Scalar(man, "SELECT SUM(Fertigungmenge) FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID IN (1202, 1203)")))
+        End Using
+    End Sub
+
+    ' VPPS-06: taking internal order 801 over into a production order stops where the order is asked of the host: without the
+    ' PPS module CreateFertigungsauftrag gives none and the code goes on with nothing; no order is written.
+    <Fact>
+    Public Sub TakeOverOfInternalOrdersStopsAtPpsModule()
+        Using man = Open(_file)
+            Assert.Throws(Of NullReferenceException)(Sub() BasicFunctions.UebernahmeIFAuftraegeInFaBelege(man, "P-100", "P-100", #12/1/2026#, #12/31/2026#, False))
+            Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND Memo LIKE '%Interner FA #801%'")))
+        End Using
+    End Sub
+
 End Class

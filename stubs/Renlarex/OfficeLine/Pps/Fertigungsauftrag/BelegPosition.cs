@@ -74,7 +74,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public string RessourceTyp { get; set; } = string.Empty;
         public string RessourceNummer { get; set; } = string.Empty;
         public PositionstypBelegposition PositionType => RessourceTyp == "MA" ? PositionstypBelegposition.ArtikelMaterial
-            : RessourceTyp == "FF" ? PositionstypBelegposition.Fremdfertigung : PositionstypBelegposition.Ressource;
+            : RessourceTyp == "FF" ? PositionstypBelegposition.Fremdfertigung
+            : RessourceTyp == "UA" ? PositionstypBelegposition.Unterauftrag : PositionstypBelegposition.Ressource;
         /// <summary>The article of a material position (its resource number).</summary>
         public string Artikelnummer => RessourceNummer;
         public string Matchcode { get; set; } = string.Empty;

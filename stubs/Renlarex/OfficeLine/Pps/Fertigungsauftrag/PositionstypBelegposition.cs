@@ -1,5 +1,5 @@
 // Stand-in for the Renlarex host enum Renlarex.OfficeLine.Pps.Fertigungsauftrag.PositionstypBelegposition: the kind of a
-// production-order position (BelegPosition.PositionType, from its resource type: MA material, FF external production).
+// production-order position (BelegPosition.PositionType, from its resource type: MA material, FF external production, UA sub-order).
 namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 {
     public enum PositionstypBelegposition
