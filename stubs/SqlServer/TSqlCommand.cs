@@ -173,7 +173,6 @@ namespace SqlServerStandIn
                 {
                     int n = Prepared(text).ExecuteNonQuery();
                     AddRowVersionTriggers(text);
-                    AddDateTimeTriggers(text);
                     return n;
                 }
                 int rows = 0;
@@ -211,26 +210,6 @@ namespace SqlServerStandIn
                 {
                     Prepared("CREATE TRIGGER IF NOT EXISTS [__rv_" + table + "_" + col + "_" + ev + "] AFTER " + ev + " ON [" + table + "] BEGIN "
                              + "UPDATE __dbts SET v = v + 1; UPDATE [" + table + "] SET [" + col + "] = (SELECT DBTS_BLOB(v) FROM __dbts) WHERE rowid = NEW.rowid; END").ExecuteNonQuery();
-                }
-            }
-        }
-
-        private static readonly Regex DateTimeColumn = new Regex(@"[(,]\s*\[?(\w+)\]?\s+(datetime2?|smalldatetime|date)\b", RegexOptions.IgnoreCase);
-
-        /// <summary>A number stored in a datetime column becomes that date, as SQL Server converts it on insert and update
-        /// (days from 1900-01-01: an OLE date parameter written less two days, 011 AppendOaDateTimeInParameter).</summary>
-        private void AddDateTimeTriggers(string translated)
-        {
-            var t = CreateTableName.Match(translated);
-            if (!t.Success) return;
-            foreach (Match c in DateTimeColumn.Matches(translated))
-            {
-                string table = t.Groups[1].Value, col = c.Groups[1].Value, type = c.Groups[2].Value.ToLowerInvariant();
-                foreach (var ev in new[] { "INSERT", "UPDATE OF [" + col + "]" })
-                {
-                    Prepared("CREATE TRIGGER IF NOT EXISTS [__dt_" + table + "_" + col + "_" + ev.Split(' ')[0] + "] AFTER " + ev + " ON [" + table + "] "
-                             + "WHEN typeof(NEW.[" + col + "]) IN ('integer', 'real') BEGIN "
-                             + "UPDATE [" + table + "] SET [" + col + "] = TSQL_CONVERT('" + type + "', NEW.[" + col + "], NULL) WHERE rowid = NEW.rowid; END").ExecuteNonQuery();
                 }
             }
         }
