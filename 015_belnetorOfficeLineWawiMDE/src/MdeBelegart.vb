@@ -731,7 +731,7 @@ Public Class MdeBelegart
                                        "m.Kommentar, " & _
                                        "m.Mandant, " & _
                                        "m.Modus " & _
-                                       "from quateLixBelegartenFreigabeEinstellungenArtikel m with(readuncommitted) " & _
+                                       "from abaMdeBelegartenFreigabeEinstellungenArtikel m with(readuncommitted) " & _
                                        "left join ELBELORArtikel a with(readuncommitted) on " & _
                                        "a.Mandant = m.Mandant and " & _
                                        "a.Artikelnummer = m.Artikelnummer " & _
