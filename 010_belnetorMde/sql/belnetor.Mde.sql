@@ -7,7 +7,8 @@ CREATE TABLE abaMdeBelegeEigenschaften (
     SessionID int NULL,
     MdeBelID bigint NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeBelegePositionenEigenschaften (
@@ -17,7 +18,8 @@ CREATE TABLE abaMdeBelegePositionenEigenschaften (
     MdeBelID bigint NULL,
     MdeBelPosID int NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeHistorieBelege (
@@ -191,7 +193,8 @@ CREATE TABLE abaMdeHistorieBelegeEigenschaften (
     MdeBelID bigint NULL,
     AenderungsNr int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeArchivBelegeEigenschaften (
@@ -201,7 +204,8 @@ CREATE TABLE abaMdeArchivBelegeEigenschaften (
     MdeBelID bigint NULL,
     AenderungsNr int NOT NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeHistorieBelegeLadungstraeger (
@@ -390,7 +394,8 @@ CREATE TABLE abaMdeHistorieBelPosEigenschaften (
     MdeBelID bigint NULL,
     MdeBelPosID int NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeArchivBelPosEigenschaften (
@@ -401,7 +406,8 @@ CREATE TABLE abaMdeArchivBelPosEigenschaften (
     MdeBelID bigint NULL,
     MdeBelPosID int NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeHistorieBelPosLadungstraeger (

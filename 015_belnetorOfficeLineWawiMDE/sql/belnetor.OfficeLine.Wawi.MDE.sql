@@ -160,3 +160,18 @@ CREATE TABLE abaTmpMdeKommissionierlagerFuellenBestandChargen (
     BestandBasis decimal(21,8) NULL
 )
 GO
+
+-- 015 (MDE target documents, ColorDefinitionHelper / MdeBasicFunctions): colour of a target document or position
+-- by a condition (Bedingung) on one of its properties (ObjectName: abaMdeBelege, …).
+CREATE TABLE abaMdeFarbenSollBelege (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Mandant smallint NOT NULL,
+    ObjectName varchar(255) NULL,
+    Eigenschaft varchar(255) NULL,
+    Bedingung int NULL,
+    Wert varchar(255) NULL,
+    Type smallint NULL,
+    FarbeId int NULL,
+    FarbeIdHex varchar(255) NULL
+)
+GO
