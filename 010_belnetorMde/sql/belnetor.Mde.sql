@@ -832,7 +832,9 @@ CREATE TABLE abaTmpMdeKommissionierlagerFuellen (
     AuspraegungID int NULL,
     Stuecklistentyp smallint NULL,
     HerkunftsLagerkennung varchar(255) NULL,
-    ZielLagerkennung varchar(255) NULL
+    ZielLagerkennung varchar(255) NULL,
+    ZielStandort varchar(255) NULL,
+    ZielKommissionierzone varchar(255) NULL
 )
 GO
 CREATE TABLE abaTmpMdeBelegeLagerbestand (

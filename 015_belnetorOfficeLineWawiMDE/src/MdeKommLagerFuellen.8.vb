@@ -41,8 +41,8 @@ Partial Public Class MdeKommLagerFuellen
         MdeKommLagerplatzZuordnungsartManuell = 0
         ''' <summary>Der Hauptlagerplatz aus dem Artikellager</summary>
         MdeKommLagerplatzZuordnungsartHauptlagerplatzArtikel = 1
-        ' name of the MDE release (075): target site, zone and storage from the picking-store settings
-        ZiellagerEinstellungenVerwenden = 2
+        ' name of the MDE release (075): target site, zone and storage from the picking-store settings (the manual assignment)
+        ZiellagerEinstellungenVerwenden = MdeKommLagerplatzZuordnungsartManuell
     End Enum
 
     Public Enum MdeKommissionierlagerChargenMode

@@ -40,14 +40,14 @@ GO
 INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, Liefertermin, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Referenznummer, ReferenzBelID, ReferenzTyp, Belegjahr)
 VALUES ('ERP', 1, 0, 2612180201, 'KOS', 'Kommissionierung Soll', 'VA', 'D10001', '2026-12-18', '2026-12-18', 'sa', 0, -1, 0, 0, 0, '6001', 6001, 'VK', 2026)
 GO
-INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, Status)
-VALUES (1, 'ERP', 0, 2612180201, 1, 1, 'A-100', 0, 'Schraube M6', 4, 'Stk', 4, 0, 20, 20, 0)
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, Status, RowGuid)
+VALUES (1, 'ERP', 0, 2612180201, 1, 1, 1, 'A-100', 0, 'Schraube M6', 4, 'Stk', 4, 0, 20, 20, 0, '6B1F4E1A-0C55-4D6B-9E10-261218020101')
 GO
 DELETE FROM abaMdeKommLagerEinstellungen WHERE Mandant = 1
 GO
 INSERT INTO abaMdeKommLagerEinstellungen (Id, Mandant, Matchcode, MengeberechnungModus, LagerplatzZuordnungZiellager, IstAutoProzess, LagerplatzIdZiel, LagerkennungZiel, MdeBelegkennzeichen, Lagerbewegungsart, ChargenMhdModus, SollbelegeLoeschen, StuecklistenAufloesen, LagerbestandQuellagerPruefen, LagerplaetzeInZielbelegZusammenfassen, AuffuellenAufLagerbestandsgrenze, MitVerkaufSollbelege, MitPpsSollbelege, MitKomSollbelege, MdeQuellbelegeFilternZiellager, MdeQuellbelegartenLieferterminZeitraumTage, FreigabeStatusZulaessigModusZiellager, Aktiv)
-VALUES (1, 1, 'KOMM füllen', 0, 2, -1, 0, 'KOMM', 'KLF', 'UM', 0, 0, 0, 0, -1, 0, -1, 0, 0, 0, 0, 0, -1)
+VALUES (1, 1, 'KOMM füllen', 0, 0, -1, 0, 'KOMM', 'KLF', 'UM', 0, 0, 0, 0, -1, 0, -1, 0, 0, 0, 0, 0, -1)
 GO
 INSERT INTO abaMdeKommLagerEinstellungen (Id, Mandant, Matchcode, MengeberechnungModus, LagerplatzZuordnungZiellager, IstAutoProzess, MdeBelegkennzeichen, Lagerbewegungsart, ChargenMhdModus, MitKomSollbelege, Aktiv, EMail)
-VALUES (2, 1, 'ohne Ziel', 0, 2, 0, 'KLF', 'UM', 0, -1, -1, 'lager@example.com')
+VALUES (2, 1, 'ohne Ziel', 0, 0, 0, 'KLF', 'UM', 0, -1, -1, 'lager@example.com')
 GO
