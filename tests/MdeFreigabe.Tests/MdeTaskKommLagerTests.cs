@@ -26,6 +26,27 @@ namespace MdeFreigabe.Tests
                 Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "mde-task-komm.sql")
             });
 
+        // TASK-06: settings row 1 (target store KOMM, by demand) refills the picking store for the released picking target
+        // document of 4 pieces: one MDE target document of type KLF, tagged with the settings row.
+        [Fact]
+        public void Demand_of_the_released_picking_document_becomes_a_refill_target_document()
+        {
+            using (var man = Open())
+            {
+                var job = new BelegfreigabeKommLagerJob(man, new List<int> { 1 });
+                job.Execute();
+
+                Assert.Equal(0, job.Errors.NumberOfErrors);
+                var pos = man.MainDevice.ConnectionAdoNet.RealConnection.QuerySingle(
+                    "SELECT p.Artikelnummer, p.MengeBasis, p.LagerPlatzID, e.Wert FROM abaMdeBelege b JOIN abaMdeBelegePositionen p ON p.MdeBelID = b.MdeBelID " +
+                    "JOIN abaMdeBelegeEigenschaften e ON e.MdeBelID = b.MdeBelID AND e.Eigenschaft = 'KommLagerId' WHERE b.MdeBelegkennzeichen = 'KLF' AND b.IstSollBeleg = -1");
+                Assert.Equal("A-100", (string)pos.Artikelnummer);
+                Assert.Equal(4m, Convert.ToDecimal(pos.MengeBasis));
+                Assert.Equal(20L, Convert.ToInt64(pos.LagerPlatzID));
+                Assert.Equal("1", (string)pos.Wert);
+            }
+        }
+
         // TASK-06 (rule): the refill run of a settings row without a target store is refused by its check; the job queues
         // the error as a mail to the address of the row and reports it.
         [Fact]
