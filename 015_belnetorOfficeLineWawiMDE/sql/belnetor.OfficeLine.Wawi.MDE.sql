@@ -175,3 +175,41 @@ CREATE TABLE abaMdeFarbenSollBelege (
     FarbeIdHex varchar(255) NULL
 )
 GO
+
+-- 015 (picking area transfers, MdeKommLagerUmlagerungsBelege): work rows per connection (ConnID) of the demand per
+-- article against the stock of the source and target area, and of the quantities to move per source store.
+CREATE TABLE abaTmpMdeKommissionierlagerFuellenUmlagerungBedarf (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ConnID int NULL,
+    Mandant smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    UmrechnungsFaktorLME decimal(21,8) NULL,
+    Basismengeneinheit varchar(255) NULL,
+    Lagermengeneinheit varchar(255) NULL,
+    DezimalstellenBasis smallint NULL,
+    DezimalstellenLager smallint NULL,
+    SumDispoMenge decimal(21,8) NULL,
+    SumBestandQuellbereichBME decimal(21,8) NULL,
+    SumBestandZielbereichBME decimal(21,8) NULL
+)
+GO
+
+CREATE TABLE abaTmpMdeKommissionierlagerFuellenUmlagerungLager (
+    ID int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ConnID int NULL,
+    Mandant smallint NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    UmrechnungsFaktorLME decimal(21,8) NULL,
+    Basismengeneinheit varchar(255) NULL,
+    Lagermengeneinheit varchar(255) NULL,
+    DezimalstellenBasis smallint NULL,
+    DezimalstellenLager smallint NULL,
+    MengeBasis decimal(21,8) NULL,
+    MengeLager decimal(21,8) NULL,
+    BelegMatchcode varchar(255) NULL,
+    HerkunftslagerplatzID int NULL,
+    ZiellagerplatzID int NULL
+)
+GO

@@ -430,6 +430,7 @@ CREATE TABLE ELBELORLagerplatzbestaende (
     AuspraegungID int NULL,
     Charge varchar(255) NULL,
     Bestand decimal(19,6) NULL,
+    Lagerkennung varchar(255) NULL,
     PRIMARY KEY (Mandant, BestandsID)
 )
 GO

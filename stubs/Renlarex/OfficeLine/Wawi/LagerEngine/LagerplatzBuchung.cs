@@ -224,7 +224,7 @@ namespace Renlarex.OfficeLine.Wawi.LagerEngine
             if (bestandsId == 0)
             {
                 bestandsId = _man.MainDevice.GetTan("ELBELORLagerplatzbestaende", _man.Id);
-                var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (@Mandant, @BestandsID, @PlatzID, @Artikelnummer, @AuspraegungID, 0)");
+                var ins = conn.CreateSqlStringCommand("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand, Lagerkennung) VALUES (@Mandant, @BestandsID, @PlatzID, @Artikelnummer, @AuspraegungID, 0, (SELECT Lagerkennung FROM ELBELORLagerplaetze WHERE Mandant = @Mandant AND PlatzID = @PlatzID))");
                 ins.AppendInParameter("Mandant", typeof(short), _man.Id);
                 ins.AppendInParameter("BestandsID", typeof(int), bestandsId);
                 ins.AppendInParameter("PlatzID", typeof(int), platzId);

@@ -1,0 +1,45 @@
+Imports belnetor.OfficeLine.Wawi.MDE
+Imports Renlarex.OfficeLine.Shared
+Imports Renlarex.OfficeLine.Wawi.Basic
+Imports Xunit
+
+''' <summary>VMDE-11: 015's transfer between picking areas (vmde-conv-umlagerung.sql): the sales demand of 12 pieces of
+''' U-200 in area KOMMI, which holds 2, becomes an MDE target document moving the rest from area NACHSCHUB.</summary>
+Public Class MdeKommLagerTests
+
+    <Fact>
+    Public Sub Umlagerung_MovesTheDemandNotHeldInTheTargetAreaFromTheSourceArea()
+        Dim man = Open()
+        Using umlagerung As New MdeKommLagerUmlagerungsBelege()
+            Assert.True(umlagerung.Initialize(man, 7, New Message(), New ApplicationStateInfo()))
+            umlagerung.Quellbereich = "NACHSCHUB"
+            umlagerung.Zielbereich = "KOMMI"
+            umlagerung.Bedarfstermin = New Date(2026, 12, 22)
+            umlagerung.MdeBelegart = "C-UM"
+            umlagerung.Lagerbewegungsart = "LU"
+            Assert.True(umlagerung.Validate())
+            umlagerung.Prepare()
+            umlagerung.Execute()
+            Assert.Equal(0, umlagerung.Errors.NumberOfErrors)
+        End Using
+        Assert.Equal("U-200|10|61|62", Scalar(man, "SELECT p.Artikelnummer || '|' || CAST(p.MengeBasis AS INTEGER) || '|' || p.HerkunftsLPKennung || '|' || p.LagerPlatzID " &
+                                                 "FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-UM' AND b.IstSollBeleg = -1"))
+    End Sub
+
+    ''' <summary>Source and target area must differ.</summary>
+    <Fact>
+    Public Sub Umlagerung_RefusesTheSameAreaAsSourceAndTarget()
+        Dim man = Open()
+        Using umlagerung As New MdeKommLagerUmlagerungsBelege()
+            Assert.True(umlagerung.Initialize(man, 7, New Message(), New ApplicationStateInfo()))
+            umlagerung.Quellbereich = "KOMMI"
+            umlagerung.Zielbereich = "KOMMI"
+            umlagerung.Bedarfstermin = New Date(2026, 12, 22)
+            umlagerung.MdeBelegart = "C-UM"
+            umlagerung.Lagerbewegungsart = "LU"
+            Assert.False(umlagerung.Validate())
+            Assert.Contains("Quellbereich / Zielbereich", umlagerung.Errors.GetDescriptionSummary())
+        End Using
+    End Sub
+
+End Class
