@@ -843,6 +843,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzPal (
     MachineID varchar(255) NOT NULL,
     MdeFehler varchar(max) NULL,
     MdeWarnungen varchar(max) NULL,
+    RowGuid uniqueidentifier NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )

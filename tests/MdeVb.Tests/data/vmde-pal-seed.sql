@@ -1,0 +1,57 @@
+-- Seed for 016's pallet jobs (VMDE-20 … VMDE-26): one MDE document type per pallet engine of 016 (Command names the
+-- engine and its parameters) and one captured MDE document of device VMDP for each, referring to pallets 2001 … 2009
+-- (shipping units of 2026) with article A-100 on place 11. Article, places and customer come from vmde-seed.sql.
+-- Runs on every start of the host runner: each block first removes its rows.
+DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
+GO
+DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
+GO
+-- pallet 2001: 10 pieces of A-100 in stock on place 11, released; pallet 2002 the same, to be locked
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, IstInBestand, LagerplatzID, FreigabeStatus, Aktiv, IstGeloescht, BewegungsId, Herstellungsdatum)
+VALUES (1, 2001, 2026, 2001, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2002, 2026, 2002, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
+VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
+       (1, 2002, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk')
+GO
+DELETE FROM abaMdeBelegarten WHERE Kennzeichen LIKE 'VP-%'
+GO
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command)
+VALUES ('VP-BE', 'Palettenbestand', -1, 0, -1, 30, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalBestand;Wirkung:=1'),
+       ('VP-FG', 'Palette sperren', -1, 0, -1, 31, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalFreigabe;FreigabeStatus:=1')
+GO
+DELETE FROM abaMdeBelege WHERE MachineID = 'VMDP'
+GO
+DELETE FROM abaMdeBelegePositionen WHERE MachineID = 'VMDP'
+GO
+DELETE FROM abaMdeBelegePositionenReferenz WHERE MachineID = 'VMDP'
+GO
+DELETE FROM abaMdeBelegePositionenReferenzPal WHERE MachineID = 'VMDP'
+GO
+-- PalBestand: pallet 2001 counted at 7 pieces
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190201, 'VP-BE', 'Palettenbestand', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190201, 1, 1, 1005, 'A-100', 'Schraube M6', 7, 'Stk', 7, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190201, 1, 0, 0, 'VMDP', 7, 7, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190201, 1, 1, 0, 0, 2001, 2026, 1, 7, 7, 'VMDP')
+GO
+-- PalFreigabe: pallet 2002 locked
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190202, 'VP-FG', 'Palette sperren', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190202, 1, 1, 1005, 'A-100', 'Schraube M6', 10, 'Stk', 10, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190202, 1, 0, 0, 'VMDP', 10, 10, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190202, 1, 1, 0, 0, 2002, 2026, 1, 10, 10, 'VMDP')
+GO
