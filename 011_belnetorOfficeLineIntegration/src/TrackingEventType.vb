@@ -61,8 +61,9 @@ Public Enum TrackingEventType As Int16
     Intermandanten = CreateIntermandanten
     PalletteErstellt = Create
     PalletteAufgeloest = VerbundLoeschen
-    ' names of 016 (MDE pallets): the pallets scanned into stock, the MDE document
-    Palletted = Create
+    ' names of 016 (MDE pallets): the pallets scanned on an MDE document (its callers pass the MDE document type, id
+    ' and device), the MDE document
+    Palletted = Mde
     MdeBeleg = Mde
     ' names of the PPS stock update and reservation (021)
     ComGARRITIXLagerAktualisieren = Produktion

@@ -9,17 +9,34 @@ GO
 -- pallet 2001: 10 pieces of A-100 in stock on place 11, released; pallet 2002 the same, to be locked
 INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, IstInBestand, LagerplatzID, FreigabeStatus, Aktiv, IstGeloescht, BewegungsId, Herstellungsdatum)
 VALUES (1, 2001, 2026, 2001, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
-       (1, 2002, 2026, 2002, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
+       (1, 2002, 2026, 2002, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2003, 2026, 2003, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2004, 2026, 2004, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2005, 2026, 2005, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2006, 2026, 2006, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
 GO
 INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
 VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
-       (1, 2002, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk')
+       (1, 2002, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
+       (1, 2003, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
+       (1, 2004, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
+       (1, 2005, 2026, 1, 'A-100', 0, 'Schraube M6', 4, 0, 4, 'Stk', 'Stk'),
+       (1, 2006, 2026, 1, 'A-100', 0, 'Schraube M6', 6, 0, 6, 'Stk', 'Stk')
 GO
 DELETE FROM abaMdeBelegarten WHERE Kennzeichen LIKE 'VP-%'
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command)
 VALUES ('VP-BE', 'Palettenbestand', -1, 0, -1, 30, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalBestand;Wirkung:=1'),
-       ('VP-FG', 'Palette sperren', -1, 0, -1, 31, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalFreigabe;FreigabeStatus:=1')
+       ('VP-FG', 'Palette sperren', -1, 0, -1, 31, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalFreigabe;FreigabeStatus:=1'),
+       ('VP-BK', 'Palettenbestand Korrektur', -1, 0, -1, 32, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalBestandKorrektur;BelegArtLagerEntnahme:=EV;BelegArtLagerzugang:=ZV'),
+       ('VP-ND', 'Paletten nachdrucken', -1, 0, -1, 33, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalNachDruck'),
+       ('VP-PP', 'Palette in Palette', -1, 0, -1, 34, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalBuilder')
+GO
+-- the builder's mode (1: all scanned pallets into one new pallet)
+UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
+GO
+-- the reprint and the builder print the labels of their target pallets
+UPDATE abaMdeBelegarten SET IstDruckZielPalettenetikett = -1 WHERE Kennzeichen IN ('VP-ND', 'VP-PP')
 GO
 DELETE FROM abaMdeBelege WHERE MachineID = 'VMDP'
 GO
@@ -54,4 +71,52 @@ VALUES (1, 0, 2612190202, 1, 0, 0, 'VMDP', 10, 10, 0, 0, 0)
 GO
 INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
 VALUES (1, 0, 2612190202, 1, 1, 0, 0, 2002, 2026, 1, 10, 10, 'VMDP')
+GO
+-- PalBestandKorrektur: pallet 2003 (10 in stock) counted at 6 pieces
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190203, 'VP-BK', 'Palettenbestand Korrektur', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190203, 1, 1, 1005, 'A-100', 'Schraube M6', 6, 'Stk', 6, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190203, 1, 0, 0, 'VMDP', 6, 6, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190203, 1, 1, 0, 0, 2003, 2026, 1, 6, 6, 'VMDP')
+GO
+-- PalNachDruck: the label of pallet 2004 printed again
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190204, 'VP-ND', 'Paletten nachdrucken', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190204, 1, 1, 1000, 'A-100', 'Schraube M6', 10, 'Stk', 10, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190204, 1, 0, 0, 'VMDP', 10, 10, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190204, 1, 1, 0, 0, 2004, 2026, 1, 10, 10, 'VMDP')
+GO
+-- PalInPalBuilder: pallets 2005 and 2006 put into one new pallet
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190205, 'VP-PP', 'Palette in Palette', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190205, 1, 1, 1000, 'A-100', 'Schraube M6', 4, 'Stk', 4, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190205, 1, 0, 0, 'VMDP', 4, 4, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190205, 1, 1, 0, 0, 2005, 2026, 1, 4, 4, 'VMDP')
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190205, 2, 2, 1000, 'A-100', 'Schraube M6', 6, 'Stk', 6, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190205, 2, 0, 0, 'VMDP', 6, 6, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190205, 2, 1, 0, 0, 2006, 2026, 1, 6, 6, 'VMDP')
 GO
