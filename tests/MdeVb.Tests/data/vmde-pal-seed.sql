@@ -2,6 +2,79 @@
 -- engine and its parameters) and one captured MDE document of device VMDP for each, referring to pallets 2001 … 2009
 -- (shipping units of 2026) with article A-100 on place 11. Article, places and customer come from vmde-seed.sql.
 -- Runs on every start of the host runner: each block first removes its rows.
+-- the article's label and batch user fields the pallet label settings read (019's EtikettenConfigDataProvider)
+ALTER TABLE ELBELORArtikel ADD USER_ChargenProbeJePalette int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenProbeJePaletteWdhTyp int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargennummerManuelleEingabe int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselJeFertigungsauftrag int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachDatumswechsel int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachMenge int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachMengeDiff int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachSchicht int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachZeit int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachZeitME varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselWEFortsetzen int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettMitChargendialog int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettAnzahl int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettBericht varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettDrucker varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_DruckAnalysezertifikat int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_FAChargeOhneMHDWechsel smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_HandelseinheitME varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_IstScannerMHDAutovergabe int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MHDManuelleEingabe smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MehrproduktionZulaessig int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MitChargenAnalysenEK int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MitChargenAnalysenVK int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_MitQSPruefung smallint NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PAO int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PAOHinweis varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PAOME varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PalAssiAufteilungMengeManuell int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PickPlatzID int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_PreisHandelseinheit1 decimal(21,8) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_QSPruefungSperrgrund varchar(255) NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerweildauerEndverbraucher int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerweildauerHersteller int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerweildauerModus int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerweildauerVerkaufsstelle int NULL
+GO
+ALTER TABLE ELBELORArtikel ADD USER_VerweildauerZentrallager int NULL
+GO
 DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
 GO
 DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
@@ -30,13 +103,14 @@ VALUES ('VP-BE', 'Palettenbestand', -1, 0, -1, 30, 'LU', 0, 'type:=belnetor.Offi
        ('VP-FG', 'Palette sperren', -1, 0, -1, 31, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalFreigabe;FreigabeStatus:=1'),
        ('VP-BK', 'Palettenbestand Korrektur', -1, 0, -1, 32, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalBestandKorrektur;BelegArtLagerEntnahme:=EV;BelegArtLagerzugang:=ZV'),
        ('VP-ND', 'Paletten nachdrucken', -1, 0, -1, 33, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalNachDruck'),
-       ('VP-PP', 'Palette in Palette', -1, 0, -1, 34, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalBuilder')
+       ('VP-PP', 'Palette in Palette', -1, 0, -1, 34, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalBuilder'),
+       ('VP-ET', 'Palettenetikettierung', -1, 0, -1, 35, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalEtikettierung')
 GO
 -- the builder's mode (1: all scanned pallets into one new pallet)
 UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
 GO
 -- the reprint and the builder print the labels of their target pallets
-UPDATE abaMdeBelegarten SET IstDruckZielPalettenetikett = -1 WHERE Kennzeichen IN ('VP-ND', 'VP-PP')
+UPDATE abaMdeBelegarten SET IstDruckZielPalettenetikett = -1 WHERE Kennzeichen IN ('VP-ND', 'VP-PP', 'VP-ET')
 GO
 DELETE FROM abaMdeBelege WHERE MachineID = 'VMDP'
 GO
@@ -119,4 +193,22 @@ VALUES (1, 0, 2612190205, 2, 0, 0, 'VMDP', 6, 6, 0, 0, 0)
 GO
 INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
 VALUES (1, 0, 2612190205, 2, 1, 0, 0, 2006, 2026, 1, 6, 6, 'VMDP')
+GO
+-- PalEtikettierung: 20 pieces of A-100 captured, then the handling unit (10 pieces a pallet)
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190206, 'VP-ET', 'Palettenetikettierung', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190206, 1, 1, 1, 'A-100', 'Schraube M6', 20, 'Stk', 20, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190206, 1, 0, 0, 'VMDP', 20, 20, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190206, 2, 2, 1000, 'A-100', 'Schraube M6', 1, 'Stk', 1, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190206, 2, 0, 0, 'VMDP', 1, 1, 0, 0, 0)
+GO
+UPDATE abaMdeBelegePositionen SET SollmengeHandelseinheitJePalette = 10, MitUebernameInArtikelstamm = 0 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190206 AND MdeBelPosID = 2
 GO
