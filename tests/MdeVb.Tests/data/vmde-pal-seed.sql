@@ -104,7 +104,8 @@ VALUES ('VP-BE', 'Palettenbestand', -1, 0, -1, 30, 'LU', 0, 'type:=belnetor.Offi
        ('VP-BK', 'Palettenbestand Korrektur', -1, 0, -1, 32, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalBestandKorrektur;BelegArtLagerEntnahme:=EV;BelegArtLagerzugang:=ZV'),
        ('VP-ND', 'Paletten nachdrucken', -1, 0, -1, 33, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalNachDruck'),
        ('VP-PP', 'Palette in Palette', -1, 0, -1, 34, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalBuilder'),
-       ('VP-ET', 'Palettenetikettierung', -1, 0, -1, 35, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalEtikettierung')
+       ('VP-ET', 'Palettenetikettierung', -1, 0, -1, 35, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalEtikettierung'),
+       ('VP-EI', 'Palettenetikettierung Inventur', -1, 0, -1, 36, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalEtikettierungInventur')
 GO
 -- the builder's mode (1: all scanned pallets into one new pallet)
 UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
@@ -211,4 +212,24 @@ INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBel
 VALUES (1, 0, 2612190206, 2, 0, 0, 'VMDP', 1, 1, 0, 0, 0)
 GO
 UPDATE abaMdeBelegePositionen SET SollmengeHandelseinheitJePalette = 10, MitUebernameInArtikelstamm = 0 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190206 AND MdeBelPosID = 2
+GO
+-- PalEtikettierungInventur: 12 pieces of A-100 counted onto one pallet, then its label (2 labels a pallet, taken into the article)
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190207, 'VP-EI', 'Palettenetikettierung Inventur', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190207, 1, 1, 1, 'A-100', 'Schraube M6', 12, 'Stk', 12, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190207, 1, 0, 0, 'VMDP', 12, 12, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190207, 2, 2, 1014, 'A-100', 'Schraube M6', 1, 'Stk', 1, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190207, 2, 0, 0, 'VMDP', 1, 1, 0, 0, 0)
+GO
+UPDATE abaMdeBelegePositionen SET SollmengeHandelseinheitJePalette = 12 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190207
+GO
+UPDATE abaMdeBelegePositionen SET PalettenEtikettAnzahl = 2, MitUebernameInArtikelstamm = -1 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190207 AND MdeBelPosID = 2
 GO
