@@ -7,7 +7,8 @@ CREATE TABLE abaMdeBelegeEigenschaften (
     SessionID int NULL,
     MdeBelID bigint NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeBelegePositionenEigenschaften (
@@ -17,7 +18,8 @@ CREATE TABLE abaMdeBelegePositionenEigenschaften (
     MdeBelID bigint NULL,
     MdeBelPosID int NULL,
     Eigenschaft varchar(255) NULL,
-    Wert varchar(255) NULL
+    Wert varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID())
 )
 GO
 CREATE TABLE abaMdeHistorieBelege (

@@ -751,6 +751,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzCh (
     Charge varchar(255) NULL,
     ChargeExtern varchar(255) NULL,
     MdeWarnungen varchar(max) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID()),
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosChID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )
@@ -861,6 +862,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzPalCollis (
     ReferenzBelPosStID int NOT NULL,
     Menge decimal(21,8) NULL,
     GRAI varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID()),
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, MdeBelPosPalColliID, ReferenzBelPosID, MachineID, ReferenzBelPosStID)
 )
@@ -882,6 +884,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzSn (
     MdeWarnungen varchar(max) NULL,
     SerienNrExtern varchar(255) NULL,
     Charge varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID()),
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosSnID, ReferenzBelPosID, MachineID, ReferenzBelPosStID)
 )

@@ -86,7 +86,8 @@ VALUES (1, 2001, 2026, 2001, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2003, 2026, 2003, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2004, 2026, 2004, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2005, 2026, 2005, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
-       (1, 2006, 2026, 2006, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
+       (1, 2006, 2026, 2006, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2007, 2026, 2007, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
 GO
 INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
 VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
@@ -94,7 +95,8 @@ VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2003, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2004, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2005, 2026, 1, 'A-100', 0, 'Schraube M6', 4, 0, 4, 'Stk', 'Stk'),
-       (1, 2006, 2026, 1, 'A-100', 0, 'Schraube M6', 6, 0, 6, 'Stk', 'Stk')
+       (1, 2006, 2026, 1, 'A-100', 0, 'Schraube M6', 6, 0, 6, 'Stk', 'Stk'),
+       (1, 2007, 2026, 1, 'A-100', 0, 'Schraube M6', 5, 0, 5, 'Stk', 'Stk')
 GO
 DELETE FROM abaMdeBelegarten WHERE Kennzeichen LIKE 'VP-%'
 GO
@@ -106,6 +108,11 @@ VALUES ('VP-BE', 'Palettenbestand', -1, 0, -1, 30, 'LU', 0, 'type:=belnetor.Offi
        ('VP-PP', 'Palette in Palette', -1, 0, -1, 34, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalBuilder'),
        ('VP-ET', 'Palettenetikettierung', -1, 0, -1, 35, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalEtikettierung'),
        ('VP-EI', 'Palettenetikettierung Inventur', -1, 0, -1, 36, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalEtikettierungInventur')
+GO
+-- pallet in pallet on the purchase side: picked online, the follow-up MDE document of type VP-WE (goods receipt)
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command, OnlineKommissionierungModus)
+VALUES ('VP-PE', 'Palette in Palette Einkauf', -1, 0, -1, 37, 'EVS', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalEinkauf;MdeBelegart:=VP-WE', 1),
+       ('VP-WE', 'Wareneingang', -1, 0, -1, 38, 'EVS', 0, '', 0)
 GO
 -- the builder's mode (1: all scanned pallets into one new pallet)
 UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
@@ -232,4 +239,23 @@ GO
 UPDATE abaMdeBelegePositionen SET SollmengeHandelseinheitJePalette = 12 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190207
 GO
 UPDATE abaMdeBelegePositionen SET PalettenEtikettAnzahl = 2, MitUebernameInArtikelstamm = -1 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190207 AND MdeBelPosID = 2
+GO
+-- PalInPalEinkauf: pallet 2007 picked (text line), then the picking closes it into a new pallet
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190208, 'VP-PE', 'Palette in Palette Einkauf', 'EVS', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190208, 1, 1, 3, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190208, 1, 0, 0, 'VMDP', 5, 5, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190208, 1, 1, 0, 0, 2007, 2026, 1, 5, 5, 'VMDP')
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190208, 2, 2, 1007, 'A-100', 'Schraube M6', 0, 'Stk', 0, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190208, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
 GO
