@@ -1017,7 +1017,6 @@ Public Class MdeEnum
 		ArtikelDicht = MdePositionsTypArtikel
 		aoMdePositionsTypen = MdePositionsTypArtikel
 		Lagerbuchung = MdePositionsTypArtikel
-		KunText = MdePositionsTypText
 		Comment = MdePositionsTypText
 		aoMdePositionsTypenINFO = MdePositionsTypText
 		Handlingseinheit = MdePositionsTypPalette
@@ -1038,6 +1037,8 @@ Public Class MdeEnum
 		MdePosTypErrorInvalidWorkflowStatus = 1012
 		MdePosTypErrorArtikelGeloescht = 1013
 		MdePosEtikett = 1014
+		' the picked (pallet-carrying) text line of 016's purchase pallet-in-pallet, listed beside Comment
+		KunText = 1015
 	End Enum
 #End Region
 

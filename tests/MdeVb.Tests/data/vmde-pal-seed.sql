@@ -245,7 +245,7 @@ INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennz
 VALUES ('VMDP', 1, 0, 2612190208, 'VP-PE', 'Palette in Palette Einkauf', 'EVS', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
 GO
 INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
-VALUES (1, 'VMDP', 0, 2612190208, 1, 1, 3, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 11, 0)
+VALUES (1, 'VMDP', 0, 2612190208, 1, 1, 1015, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 11, 0)
 GO
 INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
 VALUES (1, 0, 2612190208, 1, 0, 0, 'VMDP', 5, 5, 0, 0, 0)
