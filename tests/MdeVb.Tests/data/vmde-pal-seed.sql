@@ -88,7 +88,8 @@ VALUES (1, 2001, 2026, 2001, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2005, 2026, 2005, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2006, 2026, 2006, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2007, 2026, 2007, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
-       (1, 2008, 2026, 2008, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
+       (1, 2008, 2026, 2008, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2009, 2026, 2009, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
 GO
 INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
 VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
@@ -98,7 +99,8 @@ VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2005, 2026, 1, 'A-100', 0, 'Schraube M6', 4, 0, 4, 'Stk', 'Stk'),
        (1, 2006, 2026, 1, 'A-100', 0, 'Schraube M6', 6, 0, 6, 'Stk', 'Stk'),
        (1, 2007, 2026, 1, 'A-100', 0, 'Schraube M6', 5, 0, 5, 'Stk', 'Stk'),
-       (1, 2008, 2026, 1, 'A-100', 0, 'Schraube M6', 8, 0, 8, 'Stk', 'Stk')
+       (1, 2008, 2026, 1, 'A-100', 0, 'Schraube M6', 8, 0, 8, 'Stk', 'Stk'),
+       (1, 2009, 2026, 1, 'A-100', 0, 'Schraube M6', 9, 0, 9, 'Stk', 'Stk')
 GO
 DELETE FROM abaMdeBelegarten WHERE Kennzeichen LIKE 'VP-%'
 GO
@@ -120,6 +122,11 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstVKBeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command, OnlineKommissionierungModus)
 VALUES ('VP-PV', 'Palette in Palette Verkauf', -1, 0, -1, 39, 'VVL', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalVerkauf;MdeBelegart:=VP-LS', 1),
        ('VP-LS', 'Lieferschein Paletten', -1, 0, -1, 40, 'VVL', 0, '', 0)
+GO
+-- pallet in pallet in the stocktaking: counted online, the follow-up MDE document of type VP-IV
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstInventur, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command, OnlineKommissionierungModus)
+VALUES ('VP-PI', 'Palette in Palette Inventur', -1, 0, -1, 41, '', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalInventur;MdeBelegart:=VP-IV', 1),
+       ('VP-IV', 'Inventur Paletten', -1, 0, -1, 42, '', 0, '', 0)
 GO
 -- the builder's mode (1: all scanned pallets into one new pallet)
 UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
@@ -284,4 +291,25 @@ VALUES (1, 'VMDP', 0, 2612190209, 2, 2, 1002, 'A-100', 'Schraube M6', 0, 'Stk', 
 GO
 INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
 VALUES (1, 0, 2612190209, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
+GO
+-- PalInPalInventur: pallet 2009 counted, then the target place 12 closes it into a new pallet
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190210, 'VP-PI', 'Palette in Palette Inventur', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190210, 1, 1, 1, 'A-100', 'Schraube M6', 9, 'Stk', 9, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190210, 1, 0, 0, 'VMDP', 9, 9, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190210, 1, 1, 0, 0, 2009, 2026, 1, 9, 9, 'VMDP')
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190210, 2, 2, 1009, 'A-100', 'Schraube M6', 0, 'Stk', 0, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190210, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
+GO
+UPDATE abaMdeBelegePositionen SET LagerPlatzID = 12, ZielLPKennung = 12 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190210 AND MdeBelPosID = 2
 GO
