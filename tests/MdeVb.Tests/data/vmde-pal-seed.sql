@@ -75,6 +75,14 @@ ALTER TABLE ELBELORArtikel ADD USER_VerweildauerVerkaufsstelle int NULL
 GO
 ALTER TABLE ELBELORArtikel ADD USER_VerweildauerZentrallager int NULL
 GO
+-- the store's production flag (read by the online picking: no target pallet on a production store)
+ALTER TABLE ELBELORLagerorte ADD USER_IstProduktionslager smallint NULL
+GO
+-- movement type IU: the internal transfer of pallets the pallet manager books
+DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'IU'
+GO
+INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'IU', 'Interne Umbuchung', 0)
+GO
 DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
 GO
 DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
@@ -89,7 +97,9 @@ VALUES (1, 2001, 2026, 2001, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2006, 2026, 2006, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2007, 2026, 2007, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
        (1, 2008, 2026, 2008, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
-       (1, 2009, 2026, 2009, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
+       (1, 2009, 2026, 2009, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2010, 2026, 2010, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00'),
+       (1, 2011, 2026, 2011, -1, 11, 3, -1, 0, 1, '2026-12-18 10:00:00')
 GO
 INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
 VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
@@ -100,7 +110,9 @@ VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2006, 2026, 1, 'A-100', 0, 'Schraube M6', 6, 0, 6, 'Stk', 'Stk'),
        (1, 2007, 2026, 1, 'A-100', 0, 'Schraube M6', 5, 0, 5, 'Stk', 'Stk'),
        (1, 2008, 2026, 1, 'A-100', 0, 'Schraube M6', 8, 0, 8, 'Stk', 'Stk'),
-       (1, 2009, 2026, 1, 'A-100', 0, 'Schraube M6', 9, 0, 9, 'Stk', 'Stk')
+       (1, 2009, 2026, 1, 'A-100', 0, 'Schraube M6', 9, 0, 9, 'Stk', 'Stk'),
+       (1, 2010, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
+       (1, 2011, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk')
 GO
 DELETE FROM abaMdeBelegarten WHERE Kennzeichen LIKE 'VP-%'
 GO
@@ -127,6 +139,12 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstInventur, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command, OnlineKommissionierungModus)
 VALUES ('VP-PI', 'Palette in Palette Inventur', -1, 0, -1, 41, '', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalInventur;MdeBelegart:=VP-IV', 1),
        ('VP-IV', 'Inventur Paletten', -1, 0, -1, 42, '', 0, '', 0)
+GO
+-- online picking packing (mode 2) onto pallets, and a collective picking document split into target documents of type VP-KB
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstSammelbeleg, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command, OnlineKommissionierungModus)
+VALUES ('VP-PO', 'Palette in Palette Online', -1, 0, 0, -1, 43, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalOnlineKomm', 2),
+       ('VP-SB', 'Sammelbeleg Kommissionierung', -1, -1, 0, -1, 44, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.SammelbelegOnlineKomm;MdeBelegart:=VP-KB', 1),
+       ('VP-KB', 'Kommissionierbeleg', -1, 0, 0, -1, 45, 'LU', 0, '', 0)
 GO
 -- the builder's mode (1: all scanned pallets into one new pallet)
 UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
@@ -312,4 +330,44 @@ INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBel
 VALUES (1, 0, 2612190210, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
 GO
 UPDATE abaMdeBelegePositionen SET LagerPlatzID = 12, ZielLPKennung = 12 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190210 AND MdeBelPosID = 2
+GO
+-- PalInPalOnlineKomm: pallet 2010 (all 10 pieces) picked, then the part-quantity line on picking place 21 packs it onto a new pallet
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190211, 'VP-PO', 'Palette in Palette Online', 'LU', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190211, 1, 1, 1, 'A-100', 'Schraube M6', 10, 'Stk', 10, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190211, 1, 0, 0, 'VMDP', 10, 10, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190211, 1, 1, 0, 0, 2010, 2026, 1, 10, 10, 'VMDP')
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190211, 2, 2, 1011, 'A-100', 'Schraube M6', 0, 'Stk', 0, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190211, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
+GO
+UPDATE abaMdeBelegePositionen SET LagerPlatzID = 21, ZielLPKennung = 21 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190211 AND MdeBelPosID = 2
+GO
+-- SammelbelegOnlineKomm: a collective picking document with pallet 2011 and an empty line becomes one target document
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190212, 'VP-SB', 'Sammelbeleg Kommissionierung', 'LU', 'D10001', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190212, 1, 1, 1, 'A-100', 'Schraube M6', 10, 'Stk', 10, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190212, 1, 0, 0, 'VMDP', 10, 10, 0, 0, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190212, 1, 1, 0, 0, 2011, 2026, 1, 10, 10, 'VMDP')
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190212, 2, 2, 1, 'A-100', 'Schraube M6', 0, 'Stk', 0, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190212, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
 GO
