@@ -43,8 +43,9 @@ Partial Public Class Rueckmeldung
         BeiRueckmeldungAufLetzenArbeitsgang = 1
         BeiGesamtRueckmeldung = 2
         BeiFertigmeldung = 3
-        ' the names another engine version gives the receipt kinds (034)
-        Lagerfertig = 4
+        ' the names another engine version gives the receipt kinds (034); Lagerfertig is the finished-goods receipt
+        ' with the total completion (016 sets 2 and reads the type-6 receipt 034 builds only for Lagerfertig)
+        Lagerfertig = BeiGesamtRueckmeldung
         EDIT = 5
         ' the names 155 GesamtFM gives: no receipt (unset), receipt with the total completion
         Keine = 0

@@ -83,6 +83,9 @@ DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'IU'
 GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'IU', 'Interne Umbuchung', 0)
 GO
+-- the capture kind of a PPS feedback (user field the overall feedback reads)
+ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_ErfassungsTyp smallint NULL
+GO
 DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
 GO
 DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
@@ -145,6 +148,11 @@ INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstSam
 VALUES ('VP-PO', 'Palette in Palette Online', -1, 0, 0, -1, 43, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PalInPalOnlineKomm', 2),
        ('VP-SB', 'Sammelbeleg Kommissionierung', -1, -1, 0, -1, 44, 'LU', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.SammelbelegOnlineKomm;MdeBelegart:=VP-KB', 1),
        ('VP-KB', 'Kommissionierbeleg', -1, 0, 0, -1, 45, 'LU', 0, '', 0)
+GO
+-- PPS feedback of production order FA 1001 (pps-fa-seed.sql), finish-order code FM: per order (type 6, receipt onto a new pallet) and overall
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstPpsRueckmeldung, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command)
+VALUES ('VP-RM', 'PPS Rueckmeldung Palette', -1, -1, 0, -1, 46, 'FM', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PpsRueckmeldung;RueckmeldungsTyp:=6;CreatePalette:=1'),
+       ('VP-GR', 'PPS Gesamtrueckmeldung', -1, -1, 0, -1, 47, 'FM', 0, 'type:=belnetor.OfficeLine.Wawi.Mde.Paletten, belnetor.OfficeLine.Wawi.Mde.Paletten.PpsGesamtRueckmeldung;CreatePalette:=1')
 GO
 -- the builder's mode (1: all scanned pallets into one new pallet)
 UPDATE abaMdeBelegarten SET PalInPalWirkung = 1 WHERE Kennzeichen = 'VP-PP'
@@ -370,4 +378,36 @@ VALUES (1, 'VMDP', 0, 2612190212, 2, 2, 1, 'A-100', 'Schraube M6', 0, 'Stk', 0, 
 GO
 INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
 VALUES (1, 0, 2612190212, 2, 0, 0, 'VMDP', 0, 0, 0, 0, 0)
+GO
+-- PpsRueckmeldung: 5 pieces of P-100 reported for FA 1001 onto a new pallet
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190213, 'VP-RM', 'PPS Rueckmeldung Palette', 'FM', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190213, 1, 1, 1, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190213, 1, 0, 0, 'VMDP', 5, 5, 0, 0, 0)
+GO
+UPDATE abaMdeBelege SET FaBelID = 1001, ReferenzBelID = 1001, ReferenzTyp = 'FA' WHERE MachineID = 'VMDP' AND MdeBelID = 2612190213
+GO
+UPDATE abaMdeBelegePositionen SET Artikelnummer = 'P-100', LagerPlatzID = 2, HerkunftsLPKennung = 2, ZielLPKennung = 2 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190213
+GO
+UPDATE abaMdeBelegePositionenReferenz SET ReferenzBelID = 1001, ReferenzTyp = 'FA' WHERE MachineID = 'VMDP' AND MdeBelID = 2612190213
+GO
+-- PpsGesamtRueckmeldung: 5 pieces of P-100 reported for FA 1001 as a whole
+INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Belegkennzeichen, Empfaenger, Belegdatum, MdeErfasser, Status, IstSollBeleg, IstVerarbeitet, IstBearbeitet, IstSammelbeleg, Belegjahr)
+VALUES ('VMDP', 1, 0, 2612190214, 'VP-GR', 'PPS Gesamtrueckmeldung', 'FM', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
+GO
+INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
+VALUES (1, 'VMDP', 0, 2612190214, 1, 1, 1, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 11, 0)
+GO
+INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
+VALUES (1, 0, 2612190214, 1, 0, 0, 'VMDP', 5, 5, 0, 0, 0)
+GO
+UPDATE abaMdeBelege SET FaBelID = 1001, ReferenzBelID = 1001, ReferenzTyp = 'FA' WHERE MachineID = 'VMDP' AND MdeBelID = 2612190214
+GO
+UPDATE abaMdeBelegePositionen SET Artikelnummer = 'P-100', LagerPlatzID = 2, HerkunftsLPKennung = 2, ZielLPKennung = 2 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190214
+GO
+UPDATE abaMdeBelegePositionenReferenz SET ReferenzBelID = 1001, ReferenzTyp = 'FA' WHERE MachineID = 'VMDP' AND MdeBelID = 2612190214
 GO
