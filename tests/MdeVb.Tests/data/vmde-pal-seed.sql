@@ -1,5 +1,5 @@
 -- Seed for 016's pallet jobs (VMDE-20 … VMDE-26): one MDE document type per pallet engine of 016 (Command names the
--- engine and its parameters) and one captured MDE document of device VMDP for each, referring to pallets 2001 … 2009
+-- engine and its parameters) and one captured MDE document of device VMDP for each, referring to pallets 2001 … 2011
 -- (shipping units of 2026) with article A-100 on place 11. Article, places and customer come from vmde-seed.sql.
 -- Runs on every start of the host runner: each block first removes its rows.
 -- the article's label and batch user fields the pallet label settings read (019's EtikettenConfigDataProvider)
@@ -111,7 +111,7 @@ VALUES (1, 2001, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2004, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
        (1, 2005, 2026, 1, 'A-100', 0, 'Schraube M6', 4, 0, 4, 'Stk', 'Stk'),
        (1, 2006, 2026, 1, 'A-100', 0, 'Schraube M6', 6, 0, 6, 'Stk', 'Stk'),
-       (1, 2007, 2026, 1, 'A-100', 0, 'Schraube M6', 5, 0, 5, 'Stk', 'Stk'),
+       (1, 2007, 2026, 1, 'A-100', 0, 'Schraube M6', 7, 0, 7, 'Stk', 'Stk'),
        (1, 2008, 2026, 1, 'A-100', 0, 'Schraube M6', 8, 0, 8, 'Stk', 'Stk'),
        (1, 2009, 2026, 1, 'A-100', 0, 'Schraube M6', 9, 0, 9, 'Stk', 'Stk'),
        (1, 2010, 2026, 1, 'A-100', 0, 'Schraube M6', 10, 0, 10, 'Stk', 'Stk'),
@@ -285,13 +285,13 @@ INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennz
 VALUES ('VMDP', 1, 0, 2612190208, 'VP-PE', 'Palette in Palette Einkauf', 'EVS', '', '2026-12-19', 'sa', 0, 0, 0, 0, 0, 2026)
 GO
 INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
-VALUES (1, 'VMDP', 0, 2612190208, 1, 1, 1015, 'A-100', 'Schraube M6', 5, 'Stk', 5, 0, 11, 11, 11, 0)
+VALUES (1, 'VMDP', 0, 2612190208, 1, 1, 1015, 'A-100', 'Schraube M6', 7, 'Stk', 7, 0, 11, 11, 11, 0)
 GO
 INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet)
-VALUES (1, 0, 2612190208, 1, 0, 0, 'VMDP', 5, 5, 0, 0, 0)
+VALUES (1, 0, 2612190208, 1, 0, 0, 'VMDP', 7, 7, 0, 0, 0)
 GO
 INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
-VALUES (1, 0, 2612190208, 1, 1, 0, 0, 2007, 2026, 1, 5, 5, 'VMDP')
+VALUES (1, 0, 2612190208, 1, 1, 0, 0, 2007, 2026, 1, 7, 7, 'VMDP')
 GO
 INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status)
 VALUES (1, 'VMDP', 0, 2612190208, 2, 2, 1007, 'A-100', 'Schraube M6', 0, 'Stk', 0, 0, 11, 11, 11, 0)
