@@ -751,6 +751,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzCh (
     Charge varchar(255) NULL,
     ChargeExtern varchar(255) NULL,
     MdeWarnungen varchar(max) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID()),
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosChID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )
@@ -843,6 +844,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzPal (
     MachineID varchar(255) NOT NULL,
     MdeFehler varchar(max) NULL,
     MdeWarnungen varchar(max) NULL,
+    RowGuid uniqueidentifier NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, MachineID)
 )
@@ -860,6 +862,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzPalCollis (
     ReferenzBelPosStID int NOT NULL,
     Menge decimal(21,8) NULL,
     GRAI varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID()),
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, MdeBelPosPalColliID, ReferenzBelPosID, MachineID, ReferenzBelPosStID)
 )
@@ -881,6 +884,7 @@ CREATE TABLE abaMdeBelegePositionenReferenzSn (
     MdeWarnungen varchar(max) NULL,
     SerienNrExtern varchar(255) NULL,
     Charge varchar(255) NULL,
+    RowGuid uniqueidentifier NULL DEFAULT (NEWID()),
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosSnID, ReferenzBelPosID, MachineID, ReferenzBelPosStID)
 )
