@@ -430,7 +430,6 @@ CREATE TABLE ELBELORLagerplatzbestaende (
     AuspraegungID int NULL,
     Charge varchar(255) NULL,
     Bestand decimal(19,6) NULL,
-    Lagerkennung varchar(255) NULL,
     PRIMARY KEY (Mandant, BestandsID)
 )
 GO
