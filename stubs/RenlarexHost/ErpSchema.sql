@@ -463,8 +463,7 @@ CREATE TABLE KHKIVBelegePositionen (
     PlatzId int NULL,
     Artikelnummer varchar(255) NULL,
     AuspraegungID int NULL,
-    Istbestand decimal(19,6) NULL,
-    Position int NULL
+    Istbestand decimal(19,6) NULL
 )
 GO
 CREATE TABLE ELBELORPpsRueckmeldungen (
@@ -684,7 +683,6 @@ CREATE TABLE ELBELORAdressen (
     LieferPLZ varchar(255) NULL,
     LieferOrt varchar(255) NULL,
     LieferLand varchar(255) NULL,
-    Telefon varchar(255) NULL,
     Mobilfunk varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Adresse, Mandant)
