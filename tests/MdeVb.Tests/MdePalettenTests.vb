@@ -50,7 +50,7 @@ Public Class MdePalettenTests
     Public Sub PalEtikettierung_SplitsTheCapturedQuantityIntoPalletsOfTheHandlingUnit()
         Dim man = Open()
         Release(man, 2612190206L)
-        Assert.Equal(2L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Versandeinheit < 2000 AND Artikelnummer = 'A-100' AND Menge = 10"))
+        Assert.Equal(2L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Versandeinheit > 2011 AND Artikelnummer = 'A-100' AND Menge = 10"))
         Assert.Equal(2L, Count(man, "SELECT COUNT(*) FROM abaDruckPaletten"))
     End Sub
 
@@ -59,7 +59,7 @@ Public Class MdePalettenTests
     Public Sub PalEtikettierungInventur_BuildsThePalletAndTakesTheLabelSettingsIntoTheArticle()
         Dim man = Open()
         Release(man, 2612190207L)
-        Assert.Equal(12D, CDec(Scalar(man, "SELECT Menge FROM abaPalettenPos WHERE Versandeinheit < 2000")))
+        Assert.Equal(12D, CDec(Scalar(man, "SELECT Menge FROM abaPalettenPos WHERE Versandeinheit > 2011")))
         Assert.Equal(2L, Count(man, "SELECT USER_PalettenetikettAnzahl FROM ELBELORArtikel WHERE Artikelnummer = 'A-100'"))
     End Sub
 
@@ -141,6 +141,17 @@ Public Class MdePalettenTests
         Release(man, 2612190213L)
         Assert.Equal(5D, CDec(Scalar(man, "SELECT Menge FROM abaPalettenPos WHERE Artikelnummer = 'P-100'")))
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
+    End Sub
+
+    ''' <summary>VMDE-25: the overall feedback of FA 1001 books the finished goods (type 6, 5 pieces) with the new pallet,
+    ''' whose SSCC the feedback names as stored.</summary>
+    <Fact>
+    Public Sub PpsGesamtRueckmeldung_BooksTheFinishedGoodsWithTheNewPallet()
+        Dim man = Open()
+        Release(man, 2612190214L)
+        Dim versandeinheit = Count(man, "SELECT Versandeinheit FROM abaPaletten WHERE ProdAuftragNr = 1001")
+        Assert.Equal("Versandeinheit: " & versandeinheit & ":2026", Scalar(man, "SELECT Meldung FROM ELBELORPpsRueckmeldungen WHERE BelID = 1001 AND Typ = 6 AND MengeGut = 5"))
+        Assert.Equal(-1L, Verarbeitet(man, 2612190214L))
     End Sub
 
     ''' <summary>VMDE-26: the collective document becomes one target document VP-KB without its empty line.</summary>

@@ -83,6 +83,12 @@ DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'IU'
 GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'IU', 'Interne Umbuchung', 0)
 GO
+-- the company's SSCC settings (019's PalettenID2Versandeinheit): plant number (GLN) 4012345, reserve digit 3, so a new
+-- pallet's 18-digit SSCC (340123450000000013 …) reads back unchanged from the bigint Versandeinheit
+DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft IN (250203920, 250203938)
+GO
+INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250203920, 0, '*', '4012345', 0), (1, 250203938, 0, '*', '3', 0)
+GO
 -- the capture kind of a PPS feedback (user field the overall feedback reads)
 ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_ErfassungsTyp smallint NULL
 GO
