@@ -119,6 +119,27 @@ namespace MdeFreigabe.Tests
             }
         }
 
+        // MDE-15: the release of the prepared positions (no new preparation) writes the refill as a KLF target document: A-100 from 11 to 12.
+        [Fact]
+        public void Picking_store_release_writes_the_prepared_position_as_a_transfer_target_document()
+        {
+            using (var man = Open())
+            {
+                Run<MdeKommLagerValidate>(man, out var msg, "_Id=1");
+                Assert.Null(msg);
+                Run<MdeKommLagerExecute>(man, out msg, "_Id=1", "_ConnId=1", "_PrepareData=False", "_ExecuteData=True");
+                Assert.Null(msg);
+                var pos = man.MainDevice.ConnectionAdoNet.RealConnection.QuerySingle(
+                    "SELECT p.Artikelnummer, p.MengeBasis, p.HerkunftsLPKennung, p.LagerPlatzID, e.Wert FROM abaMdeBelege b JOIN abaMdeBelegePositionen p ON p.MdeBelID = b.MdeBelID " +
+                    "JOIN abaMdeBelegeEigenschaften e ON e.MdeBelID = b.MdeBelID AND e.Eigenschaft = 'KommLagerId' WHERE b.MdeBelegkennzeichen = 'KLF' AND b.IstSollBeleg = -1");
+                Assert.Equal("A-100", (string)pos.Artikelnummer);
+                Assert.Equal(5m, Convert.ToDecimal(pos.MengeBasis));
+                Assert.Equal(11L, Convert.ToInt64(pos.HerkunftsLPKennung));
+                Assert.Equal(12L, Convert.ToInt64(pos.LagerPlatzID));
+                Assert.Equal("1", (string)pos.Wert);
+            }
+        }
+
         [Fact]
         public void Document_maintenance_clears_the_error_sets_year_and_scan_mode_and_archives_on_delete()
         {

@@ -42,11 +42,17 @@ DELETE FROM abaMdeBelegartenUserFields WHERE Kennzeichen = 'LS'
 GO
 INSERT INTO abaMdeBelegartenUserFields (Mandant, Kennzeichen, Class, Field, Aktiv, Sortierung, AnzeigeModus, AnzahlZeilen) VALUES (1, 'LS', 'Beleg', 'USER_Fahrer', -1, 1, 0, 1)
 GO
--- the picking-store refill settings (MDE-15): refill into the picking place HL;1;1;2 (PlatzID 12) with document type KOS
+-- the picking-store refill settings (MDE-15): refill into the picking place HL;1;1;2 (PlatzID 12) with the stock-movement
+-- document type KLF (a transfer: source and target place on each position)
+DELETE FROM abaMdeBelegarten WHERE Kennzeichen = 'KLF'
+GO
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen)
+VALUES ('KLF', 'Kommissionierlager füllen', -1, -1, -1, 3, 'UM')
+GO
 DELETE FROM abaMdeKommLagerEinstellungen
 GO
 INSERT INTO abaMdeKommLagerEinstellungen (Mandant, Matchcode, MengeberechnungModus, LagerplatzZuordnungZiellager, IstAutoProzess, LagerplatzIdZiel, LagerkennungZiel, MdeBelegkennzeichen, Lagerbewegungsart, ChargenMhdModus, SollbelegeLoeschen, StuecklistenAufloesen, LagerbestandQuellagerPruefen, LagerplaetzeInZielbelegZusammenfassen, AuffuellenAufLagerbestandsgrenze, FreigabeStatusZulaessigModusZiellager, Aktiv)
-VALUES (1, 'Kommlager HL', 0, 0, 0, 12, 'HL', 'KOS', 'UML', 0, 0, 0, 0, 0, 0, 0, -1)
+VALUES (1, 'Kommlager HL', 0, 0, 0, 12, 'HL', 'KLF', 'UML', 0, 0, 0, 0, 0, 0, 0, -1)
 GO
 DELETE FROM abaTmpMdeKommissionierlagerFuellen
 GO
