@@ -21,7 +21,7 @@ Public Class PpsGesamtFMTests
                          "--then", "belnetor.OfficeLine.Integration.Pps.RetrogradConfigGesamtRM.new", "$1",
                          "--then", "belnetor.OfficeLine.Integration.Pps.GesamtFM.new", "$2",
                          "--then", "$3.Prepare", "1001", "0", "--then", "$3.PpsGesamtRms", "--then", "$3.Execute", "--then", "$3.Errors")
-        Assert.Contains("MaterialZugangArt=Zugang, MaterialZeitBuchungsArt=", out)   ' Standard, also named BeiJederRueckmeldung (078)
+        Assert.Contains("MaterialZugangArt=" & Rueckmeldung.MaterialZugangArten.Zugang.ToString() & ", MaterialZeitBuchungsArt=", out)   ' a value of several names
         Assert.Contains("$5 $3.PpsGesamtRms = [null]", out)
         Assert.DoesNotContain("$7 $3.Errors = []", out)
         Assert.Contains("Rows written: none", out)
