@@ -111,6 +111,58 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM KHKIVBelegePositionen"))
     End Sub
 
+    ''' <summary>VMDE-08: the completion report of 5 P-100 for FA 1001 is booked onto place 2 through P-100's own split line.</summary>
+    <Fact>
+    Public Sub MdeBuildPps_BooksTheCompletionReportOfTheOrderIntoStock()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190019L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT Menge FROM ELBELORPpsRueckmeldungen WHERE BelID = 1001 AND Typ = 6 AND Artikelnummer = 'P-100'")))
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE Artikelnummer = 'P-100' AND PlatzID = 2")))
+    End Sub
+
+    ''' <summary>VMDE-08: a split of the article into other articles only is refused ("Split Positionen falsch"), nothing is booked.</summary>
+    <Fact>
+    Public Sub MdeBuildPps_RefusesASplitWithoutALineOfTheReportedArticle()
+        Dim man = Open()
+        Scalar(man, "DELETE FROM ELBELORPpsArtikelSplit WHERE ArtikelnummerQuelle = 'P-100' AND ArtikelnummerSplit = 'P-100'")
+        Dim engine = Release(man, 2612190019L)
+        Dim posRef = CType(engine, MdeBuildPps).MdeBelegHelper.VorbereiteterMdeBeleg.MdePositionen(0).MdePosReferenzen(0)
+        Assert.Equal("Split Positionen falsch", posRef.Fehler())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
+    End Sub
+
+    ''' <summary>VMDE-08: 4 of the 10 M-200 on pallet 2101 counted, the other 6 become material usage of FA 1001.</summary>
+    <Fact(Skip:="129 PalettenEnum.PalLagerWirkung.LagerBuchen (16) is no kind 019's PalettenManager books (synchronizePalette returns Nothing); 095 abaPpsPaletten lacks Volumen, Lademeter, Raumgewicht, IstAutoNVE")>
+    Public Sub MdeBuildPpsKorrektur_ReportsTheMissingPalletQuantityAsMaterialUsage()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190020L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(6D, CDec(Scalar(man, "SELECT Menge FROM ELBELORPpsRueckmeldungen WHERE BelID = 1001 AND BelPosID = 2001 AND Typ = 2")))
+        Assert.Equal(4D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 2101")))
+        Assert.Equal(94D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE Artikelnummer = 'M-200' AND PlatzID = 1")))
+    End Sub
+
+    ''' <summary>VMDE-08: place 1 becomes the withdrawal place of material position 2001 of FA 1001.</summary>
+    <Fact>
+    Public Sub MdeBuildPpsLagerplatzFestlegen_SetsTheWithdrawalPlaceOfTheMaterialPosition()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190021L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(1L, Count(man, "SELECT PlatzID FROM abaPpsFaBelegePositionenLager WHERE BelID = 1001 AND BelPosID = 2001 AND PlatzIndex = 1"))
+        Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190021"))
+    End Sub
+
+    ''' <summary>VMDE-08: without the PPS option of the ERP licence (PPSIntegration.PPSAvailable) no material usage is built.</summary>
+    <Fact>
+    Public Sub MbeBuildMaterialverbrauch_BuildsNoUsageWithoutThePpsLicence()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190022L)
+        Assert.NotEqual(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
+        Assert.Equal(100D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE Artikelnummer = 'M-200' AND PlatzID = 1")))
+    End Sub
+
     ''' <summary>VMDE-09</summary>
     <Fact>
     Public Sub MdeZeitErfassung_OpensTheTimeOfTheOperationOfTheProductionOrder()

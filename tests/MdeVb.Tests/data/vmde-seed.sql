@@ -156,7 +156,7 @@ INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstInventur, IstSollBele
 VALUES ('V-IN', 'Inventur', -1, 0, -1, 9, '', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeBuildInventur')
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command)
-VALUES ('V-PP', 'PPS Rueckmeldung', -1, 0, -1, 10, '6', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeBuildPps')
+VALUES ('V-PP', 'PPS Rueckmeldung', -1, 0, -1, 10, 'FM', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeBuildPps')
 GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstPPS, IstSollBeleg, Aktiv, Anzeigeindex, StandardBelegartKennzeichen, Bestandswirkung, Command)
 VALUES ('V-PK', 'PPS Korrektur', -1, 0, -1, 11, '', 0, 'type:=belnetor.OfficeLine.Wawi.MDE, belnetor.OfficeLine.Wawi.MDE.MdeBuildPpsKorrektur')
@@ -337,9 +337,10 @@ UPDATE abaMdeBelegePositionenReferenz SET ReferenzBelID = 1001, ReferenzTyp = 'F
 GO
 UPDATE abaMdeBelegarten SET IstPpsRueckmeldung = -1 WHERE Kennzeichen IN ('V-PP', 'V-PK', 'V-MV')
 GO
-UPDATE abaMdeBelege SET Belegkennzeichen = '6' WHERE MachineID = 'VMDE' AND MdeBelID IN (2612190019, 2612190020, 2612190021)
+-- feedback types by code (FM completion, MA material), as 019's pallet behaviour reads them (it refuses the old numbers)
+UPDATE abaMdeBelege SET Belegkennzeichen = 'FM' WHERE MachineID = 'VMDE' AND MdeBelID = 2612190019
 GO
-UPDATE abaMdeBelege SET Belegkennzeichen = '2' WHERE MachineID = 'VMDE' AND MdeBelID = 2612190022
+UPDATE abaMdeBelege SET Belegkennzeichen = 'MA' WHERE MachineID = 'VMDE' AND MdeBelID IN (2612190020, 2612190021, 2612190022)
 GO
 UPDATE abaMdeBelege SET Empfaenger = '1001/2002' WHERE MachineID = 'VMDE' AND MdeBelID = 2612190023
 GO
@@ -352,4 +353,36 @@ GO
 INSERT INTO KHKIVBelege (Mandant, Jahr, ZaehllisteID, Zaehlliste, Zaehldatum, IstVerbucht) VALUES (1, 2026, 3, 'Inventur Halle 1', '2026-12-19', 0)
 GO
 UPDATE abaMdeBelege SET Empfaenger = '3' WHERE MachineID = 'VMDE' AND MdeBelID = 2612190018
+GO
+-- VMDE-08 (PPS release engines on FA 1001): the finished article P-100 keeps itself as a split line (the MDE
+-- completion report books only onto the split line of its own article); the correction counts 4 of the 10 M-200 on
+-- pallet 2101 (6 consumed); the storage-place document sets place 1 as withdrawal place of material position 2001
+DELETE FROM ELBELORPpsArtikelSplit WHERE Mandant = 1 AND ArtikelnummerQuelle = 'P-100' AND ArtikelnummerSplit = 'P-100'
+GO
+INSERT INTO ELBELORPpsArtikelSplit (ArtikelnummerQuelle, Mandant, AuspraegungIDQuelle, SplitIndex, ArtikelnummerSplit, AuspraegungIDSplit) VALUES ('P-100', 1, 0, 3, 'P-100', 0)
+GO
+DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit = 2101
+GO
+DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit = 2101
+GO
+INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, IstInBestand, LagerplatzID, FreigabeStatus, Aktiv, IstGeloescht, BewegungsId, Herstellungsdatum)
+VALUES (1, 2101, 2026, 2101, -1, 1, 3, -1, 0, 1, '2026-12-18 10:00:00')
+GO
+INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
+VALUES (1, 2101, 2026, 1, 'M-200', 0, 'Material', 10, 0, 10, 'Stk', 'Stk')
+GO
+UPDATE abaMdeBelegePositionen SET Artikelnummer = 'M-200', Bezeichnung1 = 'Material', Menge = 4, MengeBasis = 4, LagerPlatzID = 1, HerkunftsLPKennung = 1, ZielLPKennung = 1 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190020
+GO
+UPDATE abaMdeBelegePositionenReferenz SET Menge = 4, MengeBasis = 4 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190020
+GO
+DELETE FROM abaMdeBelegePositionenReferenzPal WHERE MachineID = 'VMDE'
+GO
+INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
+VALUES (1, 0, 2612190020, 1, 1, 0, 0, 2101, 2026, 1, 4, 4, 'VMDE')
+GO
+UPDATE abaMdeBelegarten SET PpsLagerplatzFestlegen = -1 WHERE Kennzeichen = 'V-PL'
+GO
+UPDATE abaMdeBelegePositionen SET Artikelnummer = 'M-200', Bezeichnung1 = 'Material', LagerPlatzID = 1, HerkunftsLPKennung = 1, ZielLPKennung = 1 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190021
+GO
+UPDATE abaMdeBelegePositionenReferenz SET ReferenzBelPosID = 2001 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190021
 GO
