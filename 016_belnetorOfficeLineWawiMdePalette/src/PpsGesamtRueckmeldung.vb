@@ -117,6 +117,9 @@ Public Class PpsGesamtRueckmeldung
                 kvp.Value.GesamtRm.Config.MaterialZeitBuchungsArt = CType(0, Renlarex.OfficeLine.Pps.RueckmeldungEngine.GesamtRueckmeldung.MaterialZeitBuchungsArten)
                 kvp.Value.GesamtRm.Config.MaterialZugangArt = CType(2, Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung.MaterialZugangArten)
                 kvp.Value.GesamtRm.Config.AutomatischBuchenMaterial = True
+                ' the storage place the group's references gathered is the completion's place (034 books the receipt there)
+                kvp.Value.GesamtRm.Lagerplaetze = New Renlarex.OfficeLine.Wawi.LagerEngine.LagerPositionCollection() From {
+                    {kvp.Value.LagerPos, OfficeLine.Integration.LagerIntegration.Lagerplatz2Lagerkennung(Man, kvp.Value.LagerPos.PlatzHandle)}}
                 ' Each order is prepared with the combined quantity of all references that
                 ' were grouped under it.
                 kvp.Value.GesamtRm.Prepare(fa, kvp.Value.LagerPos.Menge, Nothing, Nothing)

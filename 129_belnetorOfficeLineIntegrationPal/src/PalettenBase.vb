@@ -154,7 +154,8 @@ Public Class PalettenEnum
         PalLagerWirkungLpYes = 13
         UnknownWirkung = 14
         PalLW_Palette = 15
-        LagerBuchen = 16
+        ' MdeBuildPpsKorrektur: the missing pallet quantity is used up (taken off the pallet)
+        LagerBuchen = Abgang
         Keine = 0
         Zugang = 1
         Abgang = 2

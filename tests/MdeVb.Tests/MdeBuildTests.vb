@@ -132,14 +132,14 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
     End Sub
 
-    ''' <summary>VMDE-08: 4 of the 10 M-200 on pallet 2101 counted, the other 6 become material usage of FA 1001.</summary>
-    <Fact(Skip:="129 PalettenEnum.PalLagerWirkung.LagerBuchen (16) is no kind 019's PalettenManager books (synchronizePalette returns Nothing); 095 abaPpsPaletten lacks Volumen, Lademeter, Raumgewicht, IstAutoNVE")>
+    ''' <summary>VMDE-08: 4 of the 10 M-200 on pallet 1901 counted, the other 6 become material usage of FA 1001.</summary>
+    <Fact>
     Public Sub MdeBuildPpsKorrektur_ReportsTheMissingPalletQuantityAsMaterialUsage()
         Dim man = Open()
         Dim engine = Release(man, 2612190020L)
         Assert.Equal(0, engine.Errors.NumberOfErrors)
         Assert.Equal(6D, CDec(Scalar(man, "SELECT Menge FROM ELBELORPpsRueckmeldungen WHERE BelID = 1001 AND BelPosID = 2001 AND Typ = 2")))
-        Assert.Equal(4D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 2101")))
+        Assert.Equal(4D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 1901")))
         Assert.Equal(94D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE Artikelnummer = 'M-200' AND PlatzID = 1")))
     End Sub
 

@@ -356,20 +356,20 @@ UPDATE abaMdeBelege SET Empfaenger = '3' WHERE MachineID = 'VMDE' AND MdeBelID =
 GO
 -- VMDE-08 (PPS release engines on FA 1001): the finished article P-100 keeps itself as a split line (the MDE
 -- completion report books only onto the split line of its own article); the correction counts 4 of the 10 M-200 on
--- pallet 2101 (6 consumed); the storage-place document sets place 1 as withdrawal place of material position 2001
+-- pallet 1901 (6 consumed); the storage-place document sets place 1 as withdrawal place of material position 2001
 DELETE FROM ELBELORPpsArtikelSplit WHERE Mandant = 1 AND ArtikelnummerQuelle = 'P-100' AND ArtikelnummerSplit = 'P-100'
 GO
 INSERT INTO ELBELORPpsArtikelSplit (ArtikelnummerQuelle, Mandant, AuspraegungIDQuelle, SplitIndex, ArtikelnummerSplit, AuspraegungIDSplit) VALUES ('P-100', 1, 0, 3, 'P-100', 0)
 GO
-DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit = 2101
+DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit = 1901
 GO
-DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit = 2101
+DELETE FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit = 1901
 GO
 INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, IstInBestand, LagerplatzID, FreigabeStatus, Aktiv, IstGeloescht, BewegungsId, Herstellungsdatum)
-VALUES (1, 2101, 2026, 2101, -1, 1, 3, -1, 0, 1, '2026-12-18 10:00:00')
+VALUES (1, 1901, 2026, 1901, -1, 1, 3, -1, 0, 1, '2026-12-18 10:00:00')
 GO
 INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Bezeichnung1, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit)
-VALUES (1, 2101, 2026, 1, 'M-200', 0, 'Material', 10, 0, 10, 'Stk', 'Stk')
+VALUES (1, 1901, 2026, 1, 'M-200', 0, 'Material', 10, 0, 10, 'Stk', 'Stk')
 GO
 UPDATE abaMdeBelegePositionen SET Artikelnummer = 'M-200', Bezeichnung1 = 'Material', Menge = 4, MengeBasis = 4, LagerPlatzID = 1, HerkunftsLPKennung = 1, ZielLPKennung = 1 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190020
 GO
@@ -378,7 +378,7 @@ GO
 DELETE FROM abaMdeBelegePositionenReferenzPal WHERE MachineID = 'VMDE'
 GO
 INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID)
-VALUES (1, 0, 2612190020, 1, 1, 0, 0, 2101, 2026, 1, 4, 4, 'VMDE')
+VALUES (1, 0, 2612190020, 1, 1, 0, 0, 1901, 2026, 1, 4, 4, 'VMDE')
 GO
 UPDATE abaMdeBelegarten SET PpsLagerplatzFestlegen = -1 WHERE Kennzeichen = 'V-PL'
 GO
