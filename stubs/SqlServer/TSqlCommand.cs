@@ -104,7 +104,7 @@ namespace SqlServerStandIn
             if (_connection == null) throw new InvalidOperationException("Connection property has not been initialized.");
             _inner.Connection = _connection.Inner;
             _inner.Transaction = _connection.InnerTransaction;
-            _inner.CommandText = MatchParameterCase(sql);
+            _inner.CommandText = MatchParameterCase(NumbersToDateColumns(sql));
             foreach (SqliteParameter p in _inner.Parameters)
             {
                 if (p.Value == null) p.Value = DBNull.Value;
@@ -117,6 +117,53 @@ namespace SqlServerStandIn
                 else if (p.Value is char ch) p.Value = ch.ToString();
             }
             return _inner;
+        }
+
+        private static readonly Regex InsertValues = new Regex(@"^\s*INSERT\s+INTO\s+\[?(\w+)\]?\s*\(([^()]*)\)\s*VALUES\s*\((?<v>(?:[^()']|'[^']*'|(?<o>\()|(?<-o>\)))*(?(o)(?!)))\)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        private static readonly Regex UpdateSet = new Regex(@"^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s(?<v>.*?)(?:\bWHERE\b.*)?$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        private static readonly Regex SetParameter = new Regex(@"^\s*\[?(\w+)\]?\s*=\s*(@\w+)\s*$");
+        private static readonly Regex DateTimeType = new Regex(@"^(datetime2?|smalldatetime|date)$", RegexOptions.IgnoreCase);
+
+        /// <summary>A float parameter stored as such in a datetime column by INSERT … VALUES or UPDATE … SET becomes that date, as
+        /// SQL Server converts it (days from 1900-01-01: 011's AppendOaDateTimeInParameter binds an OLE date less two days).</summary>
+        private string NumbersToDateColumns(string sql)
+        {
+            var floats = _inner.Parameters.Cast<SqliteParameter>().Where(p => p.Value is double || p.Value is float)
+                               .Select(p => "@" + p.ParameterName.TrimStart('@', '$', ':')).ToList();
+            if (floats.Count == 0 || _connection == null) return sql;
+            var m = InsertValues.Match(sql);
+            if (!m.Success) m = UpdateSet.Match(sql);
+            if (!m.Success) return sql;
+            var types = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            using (var cmd = _connection.Inner.CreateCommand())
+            {
+                cmd.Transaction = _connection.InnerTransaction;
+                cmd.CommandText = "SELECT name, type FROM pragma_table_info($t)";
+                cmd.Parameters.AddWithValue("$t", m.Groups[1].Value);
+                using (var r = cmd.ExecuteReader())
+                    while (r.Read()) types[r.GetString(0)] = r.GetString(1);
+            }
+            string Date(string column, string value)
+            {
+                var v = value.Trim();
+                return types.TryGetValue(column.Trim().Trim('[', ']'), out var type) && DateTimeType.IsMatch(type) && floats.Contains(v, StringComparer.OrdinalIgnoreCase)
+                    ? value.Replace(v, "TSQL_CONVERT('" + type.ToLowerInvariant() + "', " + v + ", NULL)") : value;
+            }
+            var items = TSqlProcedures.SplitTop(m.Groups["v"].Value).ToList();
+            if (m.Groups[2].Success)
+            {
+                var columns = TSqlProcedures.SplitTop(m.Groups[2].Value).ToList();
+                if (columns.Count != items.Count) return sql;
+                for (int i = 0; i < items.Count; i++) items[i] = Date(columns[i], items[i]);
+            }
+            else
+                for (int i = 0; i < items.Count; i++)
+                {
+                    var a = SetParameter.Match(items[i]);
+                    if (a.Success) items[i] = items[i].Substring(0, a.Groups[2].Index) + Date(a.Groups[1].Value, a.Groups[2].Value) + items[i].Substring(a.Groups[2].Index + a.Groups[2].Length);
+                }
+            var g = m.Groups["v"];
+            return sql.Substring(0, g.Index) + string.Join(",", items) + sql.Substring(g.Index + g.Length);
         }
 
         private static readonly Regex ParameterToken = new Regex(@"(?<![@\w])@(\w+)");

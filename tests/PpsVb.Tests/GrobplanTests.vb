@@ -33,6 +33,21 @@ Public Class GrobplanTests
         End Using
     End Sub
 
+    ' VPPS-07: the base production saved after the plan's run finds the week's row the plan stored (the interval bound as an OLE
+    ' date number) and updates it.
+    <Fact>
+    Public Sub BaseProductionSavedAfterPlanUpdatesWeek()
+        Using man = Open(_file)
+            Dim manager As New GrobplanManager(man, 202651)
+            manager.InitializeGrobplanCollection()
+            manager.Execute()
+            manager.InitializeGrundproduktion()
+            manager.SaveGrundproduktion()
+            Assert.Equal(0, manager.Errors.Count)
+            Assert.Equal(1L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaPpsGrobplanKalenderwochen WHERE Mandant = 1")))
+        End Using
+    End Sub
+
     ' VPPS-08: the plan exported to an Excel file (the Excel stand-in over ClosedXML) and read back.
     <Fact>
     Public Sub ExportWritesPlanToExcel()
