@@ -119,7 +119,7 @@ namespace SqlServerStandIn
             return _inner;
         }
 
-        private static readonly Regex InsertValues = new Regex(@"^\s*INSERT\s+INTO\s+\[?(\w+)\]?\s*\(([^()]*)\)\s*VALUES\s*\((?<v>(?:[^()']|'[^']*'|(?<o>\()|(?<-o>\)))*(?(o)(?!)))\)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        private static readonly Regex InsertValues = new Regex(@"^\s*INSERT\s+INTO\s+\[?(\w+)\]?\s*\((?<c>[^()]*)\)\s*VALUES\s*\((?<v>(?:[^()']|'[^']*'|(?<o>\()|(?<-o>\)))*(?(o)(?!)))\)\s*;?\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         private static readonly Regex UpdateSet = new Regex(@"^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s(?<v>.*?)(?:\bWHERE\b.*)?$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         private static readonly Regex SetParameter = new Regex(@"^\s*\[?(\w+)\]?\s*=\s*(@\w+)\s*$");
         private static readonly Regex DateTimeType = new Regex(@"^(datetime2?|smalldatetime|date)$", RegexOptions.IgnoreCase);
@@ -150,9 +150,9 @@ namespace SqlServerStandIn
                     ? value.Replace(v, "TSQL_CONVERT('" + type.ToLowerInvariant() + "', " + v + ", NULL)") : value;
             }
             var items = TSqlProcedures.SplitTop(m.Groups["v"].Value).ToList();
-            if (m.Groups[2].Success)
+            if (m.Groups["c"].Success)
             {
-                var columns = TSqlProcedures.SplitTop(m.Groups[2].Value).ToList();
+                var columns = TSqlProcedures.SplitTop(m.Groups["c"].Value).ToList();
                 if (columns.Count != items.Count) return sql;
                 for (int i = 0; i < items.Count; i++) items[i] = Date(columns[i], items[i]);
             }
