@@ -232,3 +232,17 @@ ALTER TABLE ELBELORArtikel ADD USER_SeriennummerMHDSonderregel varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerMHDSonderregel', 1, 'SeriennummerMHDSonderregel', 255, -1, 0, 0, 0)
 GO
+-- Supplier rating by batch analyses (RNZ-15): the supplier's grade and the date its rating counts from, and the purchase
+-- document's flag that keeps it out of the rating.
+ALTER TABLE ELBELORKontokorrent ADD USER_CharAnaLiefBewertung varchar(1) NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Kontokorrent', 'USER_CharAnaLiefBewertung', 1, 'CharAnaLiefBewertung', 1, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELORKontokorrent ADD USER_CharAnaLiefBewertungAbDatum datetime NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Kontokorrent', 'USER_CharAnaLiefBewertungAbDatum', 5, 'CharAnaLiefBewertungAbDatum', 255, -1, 0, 0, 0)
+GO
+ALTER TABLE ELBELOREKBelege ADD USER_CharAnaLiefBewertungIgnore smallint NULL
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('EKBelege', 'USER_CharAnaLiefBewertungIgnore', 4, 'CharAnaLiefBewertungIgnore', 255, -1, 0, 0, 0)
+GO
