@@ -3,6 +3,7 @@ using System.IO;
 using System.Linq;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Auswertungen;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge;
+using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.LiefBewertung;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
@@ -118,6 +119,30 @@ namespace RenrozoChargen.Tests
                 var rows = new belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.BusinessProcesses.PruefProtokollQS().Run(man, prms, new RowSet());
                 Assert.Null(rows.ErrorMessage);
                 Assert.Equal(new[] { "C1:1", "C1:2" }, rows.Select(r => r["Charge"] + ":" + r["MerkmalID"]).OrderBy(x => x).ToArray());
+            }
+        }
+
+        // RNZ-15: the suppliers' grades from their milk analyses (data\rnzc-liefbewertung-seed.sql): best batch (MAX) of L-710 is
+        // A, of L-720 B, one tracking row each; with L-720's receipt 8201 ignored its best batch is LB3 (C); the reset clears them.
+        [Fact]
+        public void LieferBewertung_GradesIgnoreAndReset()
+        {
+            var file = RenrozoDatabase.NewFile();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "rnzc-liefbewertung-seed.sql") });
+            using (var man = RenrozoDatabase.Open(file))
+            {
+                string Grades() => string.Join(",", man.MainDevice.RealConnection().Query<string>("SELECT Kto || ':' || IFNULL(USER_CharAnaLiefBewertung, '-') FROM ELBELORKontokorrent WHERE Kto LIKE 'L-7%' ORDER BY Kto", null, man.MainDevice.RealTransaction()));
+                Run(man, new LieferBewertungExecute(), out var cancel, out var msg, "LieferantVon", "L-700", "LieferantBis", "L-799", "PeriodeVon", "2026012", "PeriodeBis", "2026012", "Bewertung", "MAX");
+                Assert.False(cancel, msg);
+                Assert.Equal("L-710:A,L-720:B", Grades());
+                Assert.Equal(2, man.Scalar<int>("SELECT COUNT(*) FROM dalnoViaLieferantbewertungTracking"));
+                Run(man, new LieferBewertungEkBelegIgnoreExecute(), out cancel, out msg, "_BelID", "8201", "_IgnoreValue", "-1");
+                Run(man, new LieferBewertungExecute(), out cancel, out msg, "LieferantVon", "L-700", "LieferantBis", "L-799", "Bewertung", "MAX");
+                Assert.False(cancel, msg);
+                Assert.Equal("L-710:A,L-720:C", Grades());
+                Assert.Equal("C", man.Scalar<string>("SELECT Bewertung FROM dalnoViaLieferantbewertungTracking WHERE Kto = 'L-720'"));
+                Run(man, new LieferBewertungReset(), out cancel, out msg, "LieferantVon", "L-700", "LieferantBis", "L-799", "DatumAbLieferantenbewertung", "2026-12-05");
+                Assert.Equal("L-710:-,L-720:-", Grades());
             }
         }
 }
