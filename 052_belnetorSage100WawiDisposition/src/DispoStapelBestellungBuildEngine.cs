@@ -92,8 +92,8 @@ namespace belnetor.Sage100.Wawi.Disposition
                                                                 dispopos.Artikelnummer,
                                                                 dispopos.AuspraegungId,
                                                                 beleg.Belegdatum,
-                                                                dispopos.Menge);
-            decimal verbleibendeMenge = dispopos.Menge;
+                                                                dispopos.MengeBasis);
+            decimal verbleibendeMenge = dispopos.MengeBasis;
             foreach (RahmenPosRefItem rr in rahmenPositionen.Where(rr => rr.MengeBasis > 0))
             {
                 BelegPosition posRahmen = new BelegPosition(beleg);

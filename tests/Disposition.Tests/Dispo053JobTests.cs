@@ -187,6 +187,23 @@ namespace Disposition.Tests
             }
         }
 
+        // DISPO-02 from the planning stack (macro DispoStapel, 052 DispoStapelBestellungBuildEngine): the stack line of 8
+        // sacks = 200 kg becomes a purchase order line of 200 kg; the stack is used up.
+        [Fact]
+        public void DispoStapelToBestellung_OrdersBaseQuantity()
+        {
+            var file = DispoDatabase.NewFile();
+            RenlarexHost.HostSession.Seed(file, new[] { DispoDatabase.Data("dispo-stapel-seed.sql") });
+            using (var man = DispoDatabase.Open(file))
+            {
+                var result = Macro(man, "DispoStapel", out var cancel, out var msg, "_Method=DispoStapelToBestellung", "_Dispostapel=ST-8", "_Belegkennzeichen=EBB", "_SessionId=5");
+                Assert.Equal("1", result.TryGetItem("_AnzahlBelege").Value);
+                var conn = man.MainDevice.RealConnection();
+                Assert.Equal(200m, conn.QuerySingle<decimal>("select p.MengeBasis from KHKEKBelege b join KHKEKBelegePositionen p on p.BelID = b.BelID where b.A0Empfaenger = 'L-100' and p.Artikelnummer = 'D-100'"));
+                Assert.Equal(0, conn.QuerySingle<int>("select count(*) from ELBELORDispoStapelPositionen where Stapelkennung = 'ST-8'"));
+            }
+        }
+
         // DISPO-12: splitting a planning row: the form opens with the row's 130 kg as one position (data service
         // BelegAufteilenDataService, OpenForm); split into 80 kg on 20 Jan and 50 kg on 3 Feb with a document per date,
         // Execute makes two purchase orders (052 BestellungBuildEngine) and the row is done.
