@@ -27,7 +27,7 @@ Partial Public Class clsMain
         ' WITH(Readuncommitted) takes no shared locks, so values may come from changes that are
         ' not yet committed. The same holds for every query below.
         sSql = "SELECT ELBELORAdressen.Anrede, ELBELORAdressen.Name1,ELBELORAdressen.Name2," & _
-           "   ELBELORAdressen.LieferZusatz, khkadressen.matchcode, " & _
+           "   ELBELORAdressen.LieferZusatz, ELBELORAdressen.matchcode, " & _
            "  ELBELORAdressen.LieferStrasse, ELBELORAdressen.LieferLand, " & _
            "  ELBELORAdressen.LieferPLZ, ELBELORAdressen.LieferOrt, " & _
            "  ELBELORAdressen.Telefon, ELBELORAdressen.Telefax, ELBELORAdressen.EMail " & _
@@ -171,7 +171,7 @@ Partial Public Class clsMain
               "ELBELORAdressen.LieferLand, ELBELORAdressen.LieferPLZ, " & _
               "ELBELORAdressen.LieferOrt, ELBELORAdressen.Telefon, " & _
               "ELBELORAdressen.Telefax, ELBELORAdressen.EMail, " & _
-              "ELBELORAdressen.USER_ILN, khkadressen.matchcode ,ELBELORAdressen.Sprache " & _
+              "ELBELORAdressen.USER_ILN, ELBELORAdressen.matchcode ,ELBELORAdressen.Sprache " & _
               "FROM ELBELORAdressen WITH(Readuncommitted)" & _
               " where ELBELORAdressen.Mandant = " & ManID() & _
               " and ELBELORAdressen.Adresse= " & adresse

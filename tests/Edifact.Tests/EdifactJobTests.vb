@@ -111,13 +111,15 @@ Public Class EdifactJobTests
         End Using
     End Sub
 
-    ' EDI-16: partner lookups: address from the account, account from the GLN, the partner's customer number and GLN
-    ' for protocol RG.
+    ' EDI-16: partner lookups: address from the account and by its number, the company's own address, account from the
+    ' GLN, the partner's customer number and GLN for protocol RG.
     <Fact>
     Public Sub PartnerLookups_ByAccountAndGln()
         Using man = Open()
             Dim edi = Opened(man)
             Assert.Equal("Kunde Nord GmbH", edi.AdresseAusKonto("D10000", 1))
+            Assert.Equal("KUNDE NORD", edi.AdresseAusNummer(501, 13))
+            Assert.Equal("MUEHLE SUED", edi.eigeneAdresse(13))
             Assert.Equal("D10000", edi.FKTILN("4012345000009"))
             Assert.Equal("LIEF-77", edi.KundenNummer1_1("D10000", "RG"))
             Assert.Equal("4012345000009", edi.ILNKunde("D10000", "RG"))

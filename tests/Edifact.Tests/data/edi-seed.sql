@@ -40,3 +40,10 @@ INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, A1Name1, Belegnum
 -- EDI-16: the customer D10000 as invoice partner (RG)
 DELETE FROM EDI2Partner WHERE Mandant = 1 AND Partner = 'D10000';
 INSERT INTO EDI2Partner (Mandant, Partner, Protokollart, ILN, KundenNr1, KundenNr2, Anschrift) VALUES (1, 'D10000', 'RG', '4012345000009', 'LIEF-77', 'K-9', 'Kunde Nord GmbH, Hamburg');
+-- EDI-16: the company's own address (address 500, linked as category 1 'Mandant') and D10000's matchcode/language
+DELETE FROM ELBELORAdressen WHERE Mandant = 1 AND Adresse = 500;
+INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1, LieferStrasse, LieferPLZ, LieferOrt, LieferLand, Telefon, Matchcode)
+ VALUES (500, 1, 'Muehle Sued AG', 'Kornweg 1', '80331', 'Muenchen', 'D', '089 4711', 'MUEHLE SUED');
+DELETE FROM ELBELORAdressenVerweise WHERE Mandant = 1 AND Kategorie = 1;
+INSERT INTO ELBELORAdressenVerweise (Mandant, Adresse, Kategorie, Verweis) VALUES (1, 500, 1, 'Mandant');
+UPDATE ELBELORAdressen SET Matchcode = 'KUNDE NORD', Sprache = 'D' WHERE Mandant = 1 AND Adresse = 501;
