@@ -730,7 +730,7 @@ Public Class PPSIntegration
 
         ObjType = Nothing
         ret = Nothing
-        Dim progID As String = "belnetor.OfficeLine.Wawi.RVB.PPS, belnetor.OfficeLine.Wawi.RVB.PPS.GesamtFmRetrograd"
+        Dim progID As String = "belnetor.OfficeLine.Wawi.RENROZO.PPS, belnetor.OfficeLine.Wawi.RENROZO.PPS.GesamtFmRetrograd"
         Try
             ObjType = ObjectFactory.Create(progID)
         Catch e As Exception

@@ -33,7 +33,7 @@ Public Class ChargenFactory
 
         ' Holds the module name and type name of the target class. The same string is repeated in
         ' every method of this class.
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Chargen, belnetor.OfficeLine.Wawi.RVB.Chargen.ChargenFunctions"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Chargen, belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions"
 
         Try
 
@@ -73,7 +73,7 @@ Public Class ChargenFactory
 
         Dim bRes As Object = Nothing
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Chargen, belnetor.OfficeLine.Wawi.RVB.Chargen.ChargenFunctions"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Chargen, belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions"
 
         Try
 
@@ -109,7 +109,7 @@ Public Class ChargenFactory
 
         Dim bRes As Object = Nothing
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Chargen, belnetor.OfficeLine.Wawi.RVB.Chargen.ChargenFunctions"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Chargen, belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions"
 
         Try
 
@@ -138,7 +138,7 @@ Public Class ChargenFactory
 
         Dim bRes As Object = Nothing
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Chargen, belnetor.OfficeLine.Wawi.RVB.Chargen.ChargenFunctions"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Chargen, belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions"
 
         Try
 

@@ -29,7 +29,7 @@ Public Class PalettenIntegrationFactory
 
         Dim Configuration As Integration.Paletten.BehaviorConfiguration
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalettenManager"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenManager"
 
         Try
             ' CreateBehaviourConfig takes errors before actionKennzeichenZiel, the reverse of this
@@ -76,7 +76,7 @@ Public Class PalettenIntegrationFactory
         Dim oPalettenManagerImport As Object = Nothing
         Dim pManagerImport As Paletten.IPalettenManagerImport
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalettenManagerImport"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenManagerImport"
 
         Try
 
@@ -117,7 +117,7 @@ Public Class PalettenIntegrationFactory
         Dim oPalettenDataProvider As Object = Nothing
         Dim DataProvider As Integration.Paletten.IPalettenDataProvider = Nothing
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalettenDataProvider"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenDataProvider"
 
         Try
 
@@ -178,7 +178,7 @@ Public Class PalettenIntegrationFactory
         Dim oPalettenDataProvider As Object = Nothing
         Dim DataProvider As Integration.Paletten.IBehaviourConfigurationDataProvider = Nothing
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.BehaviourConfigurationDataProvider"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.BehaviourConfigurationDataProvider"
 
         Try
 
@@ -217,7 +217,7 @@ Public Class PalettenIntegrationFactory
         Dim oPalPosReferenceDataProvider As Object = Nothing
         Dim DataProvider As Integration.Paletten.IPalPosReferenceDataProvider = Nothing
 
-        Dim methode As String = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalPosReferenceDataProvider"
+        Dim methode As String = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalPosReferenceDataProvider"
 
         Try
 

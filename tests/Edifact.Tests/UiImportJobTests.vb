@@ -123,4 +123,14 @@ Public Class UiImportJobTests
         Assert.Contains("Die Lizenzprüfung für Universalimport-Adressen ist fehlgeschlagen.", out)
     End Sub
 
+    ' VUI-05: the pallet factory reaches the pallet assembly (019) by its type string: the import manager and data provider.
+    <Fact>
+    Public Sub PalettenFactory_CreatesManagerOfPalletAssembly()
+        Using man = Open(NewUiFile())
+            Dim imp = PalettenIntegrationFactory.CreatePalettenManagerImport(man, New ApplicationStateInfo, True)
+            Assert.Equal("belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenManagerImport", imp.GetType().FullName)
+            Assert.NotNull(PalettenIntegrationFactory.CreatePalettenDataProvider())
+        End Using
+    End Sub
+
 End Class

@@ -17,7 +17,7 @@ Public Class UiObjectFactory
 
         Try
             Select Case typeName
-                Case "belnetor.OfficeLine.Integration.Paletten.IPalette", "belnetor.OfficeLine.Wawi.RVB.Paletten.Palette"
+                Case "belnetor.OfficeLine.Integration.Paletten.IPalette", "belnetor.OfficeLine.Wawi.RENROZO.Paletten.Palette"
                     interopTypeName = "belnetor.OfficeLine.Wawi.RVB.Paletten.Interop.abaPalette"
                     interopAssemblyName = "belnetor.OfficeLine.Wawi.RVB.Paletten.Interop"
                 Case "belnetor.OfficeLine.Wawi.MDE.MdeBeleg"

@@ -20,7 +20,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
         {
             // Type name in the form "assembly, full class name". A mismatch only shows up at
             // runtime as a null object or an exception.
-            string objectName = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.BasicFunctions";
+            string objectName = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.BasicFunctions";
 
             try
             {
@@ -46,7 +46,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
 
         public static IPalettenDataProvider CreatePalettenDataProvider()
         {
-            string objectName = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalettenDataProvider";
+            string objectName = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenDataProvider";
 
             IPalettenDataProvider ret = null;
 
@@ -72,7 +72,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
 
         public static IPalPosReferenceDataProvider CreatePalPosReferenceDataProvider()
         {
-            string objectName = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalPosReferenceDataProvider";
+            string objectName = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalPosReferenceDataProvider";
 
             IPalPosReferenceDataProvider ret = null;
 
@@ -115,7 +115,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
 
         private static IBehaviourConfigurationDataProvider CreateBehaviourConfigDataProvider()
         {
-            string objectName = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.BehaviourConfigurationDataProvider";
+            string objectName = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.BehaviourConfigurationDataProvider";
 
             IBehaviourConfigurationDataProvider ret = null;
 
@@ -271,7 +271,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
         {
             // The constructor arguments below must match a PalettenManager constructor in this
             // order: client, configuration, originator type, detail, ID, machine, silent mode.
-            string objectName = "belnetor.OfficeLine.Wawi.RVB.Paletten, belnetor.OfficeLine.Wawi.RVB.Paletten.PalettenManager";
+            string objectName = "belnetor.OfficeLine.Wawi.RENROZO.Paletten, belnetor.OfficeLine.Wawi.RENROZO.Paletten.PalettenManager";
 
             try
             {
