@@ -78,6 +78,7 @@ CREATE TABLE ELBELORMitarbeiter (
     Matchcode varchar(255) NULL,
     Aktiv smallint NULL,
     Kartennummer varchar(255) NULL,
+    Verrechnungssatz decimal(21,8) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Nummer)
 )
@@ -437,6 +438,7 @@ CREATE TABLE ELBELORLagerplatzbestaendeSerienNr (
     Mandant smallint NOT NULL,
     BestandsID int NOT NULL,
     Seriennummer varchar(255) NOT NULL,
+    [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, BestandsID, Seriennummer)
 )
 GO
@@ -528,6 +530,7 @@ CREATE TABLE ELBELORVKBelege (
     A1Land varchar(255) NULL,
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
+    FibuTan int NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO
@@ -543,6 +546,7 @@ CREATE TABLE ELBELORVKBelegarten (
     Kennzeichen varchar(255) NOT NULL,
     GGBestellt smallint NULL,
     GGBestelltWirkung smallint NULL,
+    [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
 )
 GO
@@ -601,6 +605,9 @@ CREATE TABLE ELBELOREKBelege (
     A1Land varchar(255) NULL,
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
+    A0AdressNr int NULL,
+    Referenzzeichen varchar(255) NULL,
+    Referenznummer varchar(255) NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO
@@ -609,6 +616,8 @@ CREATE TABLE ELBELOREKBelegePositionen (
     BelID int NULL,
     BelPosID int NOT NULL,
     VorPosID int NULL,
+    Chargenpflicht smallint NULL,
+    Bezeichnung2 varchar(255) NULL,
     PRIMARY KEY (Mandant, BelPosID)
 )
 GO
@@ -616,6 +625,7 @@ CREATE TABLE ELBELOREKBelegarten (
     Kennzeichen varchar(255) NOT NULL,
     GGBestellt smallint NULL,
     GGBestelltWirkung smallint NULL,
+    [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
 )
 GO
@@ -684,6 +694,7 @@ CREATE TABLE ELBELORAdressen (
     LieferOrt varchar(255) NULL,
     LieferLand varchar(255) NULL,
     Mobilfunk varchar(255) NULL,
+    Ansprache varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Adresse, Mandant)
 )
@@ -730,6 +741,7 @@ CREATE TABLE ELBELORKontokorrent (
     KostenStelle varchar(255) NULL,
     KostenTraeger varchar(255) NULL,
     Referenznummer varchar(255) NULL,
+    Wkz varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kto, Mandant)
 )
@@ -778,6 +790,7 @@ CREATE TABLE ELBELORPpsArbeitsplaetze (
     Bezeichnung2 varchar(255) NULL,
     Matchcode varchar(255) NULL,
     Aktiv smallint NULL,
+    Zusatzkosten decimal(21,8) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Arbeitsplatznummer, Mandant)
 )
@@ -1634,6 +1647,7 @@ CREATE TABLE ELBELORLagerbewegungsarten (
     Bewegungsart varchar(20) NOT NULL,
     Bezeichnung varchar(255) NULL,
     Bestandswirkung smallint NULL,
+    [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Bewegungsart)
 )
 GO
@@ -2172,6 +2186,7 @@ CREATE TABLE ELBELORPpsWerkzeuge (
     StueckzahlProduziert decimal(19,6) NULL,
     ZeitProduziert decimal(19,6) NULL,
     ZeitProduziertText varchar(255) NULL,
+    Matchcode varchar(255) NULL,
     PRIMARY KEY (Mandant, Werkzeugnummer)
 )
 GO
@@ -2733,6 +2748,7 @@ CREATE TABLE ELBELORPpsRessourcenPositionen (
     RessourceNummer varchar(255) NULL,
     AuspraegungID int NULL,
     Menge decimal(21,8) NULL,
+    Fremdfertiger varchar(255) NULL,
     PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position)
 )
 GO
@@ -2741,6 +2757,7 @@ CREATE TABLE ELBELORArtikelKunden (
     Kunde varchar(255) NOT NULL,
     Artikelnummer varchar(255) NOT NULL,
     AuspraegungID int NOT NULL,
+    Einzelpreis decimal(21,8) NULL,
     PRIMARY KEY (Mandant, Kunde, Artikelnummer, AuspraegungID)
 )
 GO
@@ -3041,7 +3058,8 @@ CREATE TABLE USysabaUser (
     UserName varchar(255) NOT NULL,
     Bearbeitungsart smallint NOT NULL,
     BerichtName varchar(255) NULL,
-    DruckerName varchar(255) NULL
+    DruckerName varchar(255) NULL,
+    [Timestamp] rowversion NULL
 )
 GO
 ALTER TABLE ELBELORKontokorrent ADD Preiskennzeichen smallint NULL
@@ -3192,6 +3210,7 @@ CREATE TABLE ELBELORDispoStapelPositionenVerursacher (
     VerursacherSubID int NOT NULL,
     ReferenzID int NULL,
     MengeBasis decimal(19,6) NULL,
+    Dispositionsart smallint NOT NULL DEFAULT 0,
     PRIMARY KEY (Mandant, Verursachertyp, DispoPosID, DispoPosTyp, VerursacherID, VerursacherSubID)
 )
 GO
