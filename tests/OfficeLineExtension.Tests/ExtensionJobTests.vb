@@ -34,12 +34,24 @@ Public Class ExtensionJobTests
         End Using
     End Sub
 
-    ' VEXT-04: stock-place limits: A-100 has one active limit on place kind HL, another article none.
+    ' VEXT-04: stock-place limits: A-100 has one active limit on place kind HL, another article none. Only the limit whose
+    ' place holds less than its minimum is to be refilled: place 61 (7 < 20) up to 100, 93, in packs of 12 84; HL holds
+    ' its minimum 10, place 62 more than its minimum.
     <Fact>
     Public Sub Lagerplatzbestandsgrenzen_CountByFilter()
-        Using man = Open()
+        Dim file = NewFile()
+        RenlarexHost.HostSession.Seed(file, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "vext04-seed.sql")})
+        Using man = Open(file)
             Assert.Equal(1, LagerplatzbestandsGrenzenDataProvider.CountLagerplatzbestandsGrenzen(man, "", "", "HL", 0, "A-100", 0, True))
             Assert.Equal(0, LagerplatzbestandsGrenzenDataProvider.CountLagerplatzbestandsGrenzen(man, "", "", "HL", 0, "B-999", 0, True))
+            Assert.Equal(1, LagerplatzbestandsGrenzenDataProvider.CountVwMdeKommLagerFuellenBestand(man, "", "", "", 0, "", 0, True))
+            Assert.Equal(0, LagerplatzbestandsGrenzenDataProvider.CountVwMdeKommLagerFuellenBestand(man, "", "", "HL", 0, "", 0, True))
+            Using r = LagerplatzbestandsGrenzenDataProvider.getVwMdeKommLagerFuellenBestandSelectCommand(man, "", "", "KOM", 0, "", 0, True).ExecuteReader()
+                Assert.True(r.Read())
+                Assert.Equal({"61", "A-100", "S1", "Z1", "7", "93", "84"}, {r.GetInt32("PlatzID").ToString(), r.GetString("Artikelnummer"), r.GetString("LagerStandort"),
+                    r.GetString("LagerKommissionierzone"), r.GetDecimal("LagerplatzBestand").ToString("0"), r.GetDecimal("Nachfuellmenge").ToString("0"), r.GetDecimal("NachfuellMengeAbgerundet").ToString("0")})
+                Assert.False(r.Read())
+            End Using
         End Using
     End Sub
 
