@@ -46,6 +46,25 @@ namespace Disposition.Tests
             }
         }
 
+        // DISPO-03 (delete): the macro DispoStapel removes the lines of stack ST-7 with their causers of Dispositionsart 0
+        // (the one of kind 1 is kept), then the stack; stack ST-8 stays as it is.
+        [Fact]
+        public void DispoStapelLoeschen_RemovesLinesCausersAndStack()
+        {
+            var file = DispoDatabase.NewFile053();
+            RenlarexHost.HostSession.Seed(file, new[] { DispoDatabase.Data("dispo-053-stapel.sql") });
+            using (var man = DispoDatabase.Open(file))
+            {
+                Macro(man, "DispoStapel", out var cancel, out var msg, "_Method=DispoStapelLoeschen", "_Dispostapel=ST-7");
+                Assert.False(cancel, msg);
+                var conn = man.MainDevice.RealConnection();
+                Assert.Equal(new[] { "ST-8" }, conn.Query<string>("select Stapelkennung from ELBELORDispoStapel where Mandant = 1").ToArray());
+                Assert.Equal(new[] { 801 }, conn.Query<int>("select ID from ELBELORDispostapelPositionen where Mandant = 1").ToArray());
+                Assert.Equal(new[] { "701:1", "801:0" }, conn.Query("select DispoPosID, Dispositionsart from ELBELORDispoStapelPositionenVerursacher where Mandant = 1 order by DispoPosID")
+                    .Select(v => v.DispoPosID + ":" + v.Dispositionsart).ToArray());
+            }
+        }
+
         // DISPO-05: the flour's framework quantity (2000 kg = 80 sacks) becomes a purchase framework contract with its
         // first planned call-off and the contract's purchase document (052 RahmenvertragBuildEngine, macro RahmvertragEinkaufErstellen).
         [Fact]

@@ -108,6 +108,40 @@ namespace Etikettierung.Tests
             Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 5 AND FaktorVK = 3"));
         }
 
+        // ETI-17: the basic settings read the label flags of the document and movement types (eti-userfields.sql) and
+        // write them back.
+        [Fact]
+        public void BasicSettingsReadAndWriteTheLabelFlagsOfDocumentAndMovementTypes()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-userfields.sql", "eti-grundlagen.sql");
+            var manager = new belnetor.Sage100.Wawi.Etikettierung.RealTimeData.GrundlagenManager(man);
+            var item = manager.GetItem();
+            Assert.Equal(new[] { "EBE:0:0:0", "EWE:-1:-1:0" }, item.BelegartenEK.Select(b => b.Kennzeichen + ":" + b.MitEtikettierung + ":" + b.MitEtikettierungRFID + ":" + b.MitPostetikett).OrderBy(x => x).ToArray());
+            var vls = item.BelegartenVK.Single();
+            Assert.Equal("VLS:-1:0:-1", vls.Kennzeichen + ":" + vls.MitEtikettierung + ":" + vls.MitEtikettierungRFID + ":" + vls.MitPostetikett);
+            Assert.Equal(new[] { "ZU:-1", "ZX:0" }, item.Lagerbewegungsarten.Select(l => l.Bewegungsart + ":" + l.MitEtikettierungRFID).OrderBy(x => x).ToArray());
+
+            vls.MitEtikettierungRFID = -1;
+            manager.Update(item);
+            Assert.Equal(1, EtiDatabase.Count(man, "SELECT COUNT(*) FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VLS' AND USER_MitEtikettierungRFID = -1"));
+        }
+
+        // ETI-18: the report and printer of each label mode of a user, read and written back.
+        [Fact]
+        public void UserReportsAndPrintersPerModeAreReadAndWritten()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            var manager = new belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DruckerBerichtZuordnungManager(man);
+            var item = manager.GetItem("sa");
+            Assert.Equal("Artikeletikett/Zebra-01", item.MenuBericht + "/" + item.MenuDrucker);
+            item.EkBericht = "WE-Etikett";
+            item.EkDrucker = "Zebra-EK";
+            manager.Update(item);
+            item = manager.GetItem("sa");
+            Assert.Equal("WE-Etikett/Zebra-EK", item.EkBericht + "/" + item.EkDrucker);
+            Assert.Equal("Artikeletikett/Zebra-01", item.MenuBericht + "/" + item.MenuDrucker);
+        }
+
         // ETI-14
         [Fact]
         public void AssetLabelsGoToTheReportEngineWithReportPrinterAndCount()

@@ -105,6 +105,26 @@ namespace Reservierungen.Tests
             Assert.Equal(new[] { "_ReservierungWirkung = 0", "_ReservierungWirkung = -1" }, results);
         }
 
+        // RES-06: document types that reserve per customer, per article or per both ask the customer's and the article's
+        // user fields (res-userfields.sql) through the host runner.
+        [Fact]
+        public void MacroGetBelegartReservierungModus_PerCustomerAndArticle()
+        {
+            var db = NewDatabase();
+            HostSession.Seed(db, new[] { "res-userfields.sql", "res-modus-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
+            var output = new StringWriter();
+            var stdout = Console.Out;
+            Console.SetOut(output);
+            try
+            {
+                foreach (var (art, kto, artikel) in new[] { ("VKU", "K-RES", "L-OHNE"), ("VKU", "K-OHNE", "L-RES"), ("VAR", "K-OHNE", "L-RES"), ("VAR", "K-RES", "L-OHNE"), ("VAK", "K-RES", "L-RES"), ("VAK", "K-OHNE", "L-RES") })
+                    Assert.Equal(0, Run(db, "macro", "MacroGetBelegartReservierungModus", "_Erfassungsart=4000", "_BelegKennzeichen=" + art, "_Konto=" + kto, "_Artikelnummer=" + artikel));
+            }
+            finally { Console.SetOut(stdout); }
+            var results = output.ToString().Split('\n').Where(l => l.Contains("_MitReservierung =")).Select(l => l.Trim().Substring("_MitReservierung = ".Length)).ToArray();
+            Assert.Equal(new[] { "True", "False", "True", "False", "True", "False" }, results);
+        }
+
         // RES-07: the macro deletes one reservation through the host runner; a second call finds none.
         [Fact]
         public void MacroReservierungLoeschen_DeletesOnce()
@@ -161,6 +181,22 @@ namespace Reservierungen.Tests
             {
                 var list = belnetor.Sage100.Integration.Reservierung.Data.ReservierungInfoData.GetChargenMengeReservierung(man, "A-100", 0, 11, 1, new[] { "CH-1", "CH-2" });
                 Assert.Equal(new[] { "CH-1:6", "CH-2:4" }, list.Select(c => c.Charge + ":" + c.Menge.ToString(System.Globalization.CultureInfo.InvariantCulture)).OrderBy(x => x).ToArray());
+            }
+        }
+
+        // RES-02: the reservation info of order line 101 counts the open quantity of the batch-tracked purchase order due
+        // before the line (48 ordered - 12 delivered) as future stock.
+        [Fact]
+        public void ReservierungInfoAbf_FutureStockFromPurchaseOrder()
+        {
+            var db = NewGxDatabase();
+            HostSession.Seed(db, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "res-zukunft-seed.sql") });
+            using (var man = HostSession.Open(db))
+            {
+                var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(1));
+                var info = ReservierungInfoDataAbf.Get(man, beleg.Positionen.First(p => p.Artikelnummer == "A-100"));
+                Assert.Equal(36m, info.Sum(i => i.Bestand));
             }
         }
 
