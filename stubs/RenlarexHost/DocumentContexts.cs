@@ -21,11 +21,23 @@ namespace RenlarexHost
         /// <summary>The context for a document list id, or null when the id is none or no BelID (FaBelID) is given.</summary>
         public static GarritixContextEngine Create(Mandant man, L id, Dictionary<string, string> args, ref Beleg beleg)
         {
-            // a production order's events (042): FaBelID=<n>, with FaSave=1 the context of saving it
+            // a production order's events (042): FaBelID=<n>, with FaSave=1 the context of saving it; the events of one run
+            // share one loaded order, as the host's events of one order do
             if (args.TryGetValue("FaBelID", out var faBelId))
             {
-                var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
-                if (!fa.Load(int.Parse(faBelId, CultureInfo.InvariantCulture))) throw new ArgumentException("production order " + faBelId + " not found");
+                var faId = int.Parse(faBelId, CultureInfo.InvariantCulture);
+                if (Order.Man != man || Order.Id != faId) Order = (man, faId, new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man));
+                var fa = Order.Fa;
+                if (fa.BelegHandle != faId && !fa.Load(faId)) throw new ArgumentException("production order " + faBelId + " not found");
+                // the web entry's order proxy (061, lists 384/388/390): ServiceCall=<name>, Container.<field>=<value>
+                var faContainer = new DataContainer();
+                foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) faContainer.Fill(kv.Key.Substring(10), kv.Value);
+                switch (id)
+                {
+                    case L.FertigungsbelegProxyServiceCall: return new Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegHandlerDataServiceCall(man, id, fa, args.TryGetValue("ServiceCall", out var fsc) ? fsc : string.Empty);
+                    case L.FertigungsbelegProxyFaBelegToContainer: return new Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegProxyFaBelegToContainer(man, id, fa, faContainer);
+                    case L.FertigungsbelegProxyContainerToFaBeleg: return new Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegProxyContainerToFaBeleg(man, id, fa, faContainer);
+                }
                 // the order about to be loaded onto the work places (181), handed in a parameter bag ("FABeleg")
                 if (id == L.FertigungsAuftrag_Before_Einlasten)
                     return new Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextParameterBag(man, id, new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["FABeleg"] = fa } });
@@ -107,31 +119,36 @@ namespace RenlarexHost
                         default: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungAssistentProxyContainerToSeriennummer(man, sn, lc);
                     }
             }
-            // a production feedback saved or deleted (181: Rueckmeldungen_*): a new feedback of 188's engine (given as a plug-in)
-            // filled from Rm.<property>=<value>, handed in the engine's parameter bag ("Rueckmeldung")
-            if (id.ToString().StartsWith("Rueckmeldungen_", StringComparison.Ordinal))
+            // a production feedback saved, updated or deleted (181: Rueckmeldungen_*, 034: PPS_RUECKMELDUNG_*): a new feedback of
+            // 188's engine (given as a plug-in) filled from Rm.<property>=<value>, handed in the engine's parameter bag
+            // ("Rueckmeldung"); the events of one run share the feedback and its bag, as the engine fires one feedback's events
+            if (id.ToString().StartsWith("Rueckmeldungen_", StringComparison.Ordinal) || id == L.PPS_RUECKMELDUNG_UPDATE || id == L.PPS_RUECKMELDUNG_LOESCHEN)
             {
                 var rmType = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung", false)).FirstOrDefault(t => t != null)
                              ?? throw new ArgumentException("the feedback events need 188's engine as a plug-in");
-                var rm = Activator.CreateInstance(rmType);
-                rmType.GetMethod("Init", new[] { typeof(Mandant) }).Invoke(rm, new object[] { man });
-                foreach (var kv in args.Where(a => a.Key.StartsWith("Rm.", StringComparison.Ordinal)))
+                if (Feedback.Man != man)
                 {
-                    var prop = rmType.GetProperty(kv.Key.Substring(3));
-                    prop.SetValue(rm, prop.PropertyType.IsEnum ? Enum.Parse(prop.PropertyType, kv.Value) : Convert.ChangeType(kv.Value, prop.PropertyType, CultureInfo.InvariantCulture));
+                    var rm = Activator.CreateInstance(rmType);
+                    rmType.GetMethod("Init", new[] { typeof(Mandant) }).Invoke(rm, new object[] { man });
+                    foreach (var kv in args.Where(a => a.Key.StartsWith("Rm.", StringComparison.Ordinal)))
+                    {
+                        var prop = rmType.GetProperty(kv.Key.Substring(3));
+                        prop.SetValue(rm, prop.PropertyType.IsEnum ? Enum.Parse(prop.PropertyType, kv.Value) : Convert.ChangeType(kv.Value, prop.PropertyType, CultureInfo.InvariantCulture));
+                    }
+                    Feedback = (man, new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["Rueckmeldung"] = rm } });
                 }
-                var rmBag = new Renlarex.OfficeLine.Shared.ParameterBag { ObjectValues = { ["Rueckmeldung"] = rm } };
-                var rmContext = (GarritixContextEngine)Activator.CreateInstance(rmType.Assembly.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag"), rmBag);
+                var rmContext = (GarritixContextEngine)Activator.CreateInstance(rmType.Assembly.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.GarritixContextParameterBag"), Feedback.Bag);
                 typeof(GarritixContextEngine).GetProperty("Mandant").SetValue(rmContext, man);
                 typeof(GarritixContextEngine).GetProperty("ListId").SetValue(rmContext, id);
                 return rmContext;
             }
-            // a stock booking saved (020: 109): BuchungsID=<n> of ELBELORLagerplatzbuchungen, with its movement type
-            if (args.TryGetValue("BuchungsID", out var bu))
+            // a stock booking saved (020, 061: 109): BuchungsID=<n> of ELBELORLagerplatzbuchungen, with its movement type,
+            // article, quantities and price
+            if (args.ContainsKey("BuchungsID"))
             {
-                var handle = int.Parse(bu, CultureInfo.InvariantCulture);
-                var buchung = new Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung(man, DateTime.Today, (short)DateTime.Today.Year) { BuchungsHandle = handle, BuchungsHandleNew = handle };
-                buchung.Bewegungsart = man.MainDevice.Lookup.GetString("Bewegungsart", "ELBELORLagerplatzbuchungen", "Mandant = " + man.Id + " AND BuchungsID = " + handle);
+                var buchung = Buchung(man, args);
+                buchung.BuchungsHandleNew = buchung.BuchungsHandle;
+                buchung.Lagerbewegungsart = new Renlarex.OfficeLine.Wawi.LagerEngine.Lagerbewegungsart(man, DateTime.Today) { Bewegungsart = buchung.Bewegungsart };
                 return new Renlarex.OfficeLine.Wawi.LagerEngine.GarritixContextLagerbuchung(man, id, buchung);
             }
             if (!args.TryGetValue("BelID", out var belId)) return null;
@@ -196,6 +213,8 @@ namespace RenlarexHost
                     print.Bag.ObjectValues["Print" + mode + "DataBase"] = engine.GetMethod("OpenDatabase").Invoke(Activator.CreateInstance(engine), new object[] { file, null, null, null });
                 }
                 print.Bag.ObjectValues["Print" + mode + "Beleg"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBeleg(beleg);
+                // the document's number in the print run (PrintIndex=<n>, one document: 1)
+                print.Bag.IntegerValues["Print" + mode + "Index"] = args.TryGetValue("PrintIndex", out var pi) ? int.Parse(pi, CultureInfo.InvariantCulture) : 1;
                 if (pos != null) print.Bag.ObjectValues["Print" + mode + "Position"] = new Renlarex.OfficeLine.Wawi.BelegEngine.Interop90.AbfBelegPosition(pos);
                 return print;
             }
@@ -254,7 +273,7 @@ namespace RenlarexHost
                 case L.BelegeVkToLs:
                     return new GarritixContextBelegTransform(man, id, beleg, 0);
                 case L.VKBelegProxyServiceCall:
-                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc) ? sc : string.Empty);
+                    return ServiceCall(man, id, beleg, args);
                 case L.VKBelegPositionProxyBelegPositionToContainerPosition:
                     PrintContainer = container;
                     return new GarritixContextBelegPositionProxyBelegPositionToContainerPosition(man, id, pos, container);
@@ -313,7 +332,7 @@ namespace RenlarexHost
                     return new GarritixContextBelegProxyAfterTransformVorgang(man, id, beleg);
                 case L.Beleg_Service_Call:
                 case L.Beleg_Service_nach_Call:
-                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc2) ? sc2 : string.Empty);
+                    return ServiceCall(man, id, beleg, args);
                 case L.BelegBelegProxyBelegToContainerVk:
                     PrintContainer = container;
                     return new GarritixContextBelegProxyBelegToContainer(man, id, beleg, container);
@@ -342,6 +361,10 @@ namespace RenlarexHost
                     foreach (var bp in beleg.Positionen)
                         bp.ChargenPflicht = (short)man.MainDevice.Lookup.GetInt32("Chargenpflicht", "ELBELORArtikel", "Mandant = " + man.Id + " AND Artikelnummer = " + Renlarex.Core.Tools.SqlStrings.ToSqlString(bp.Artikelnummer), 0);
                     return new GarritixContextPelriroUebergabe(man, id, beleg);
+                case L.AfterPelriroUebergabe:
+                    // after the hand-over (066/067): the document's transaction number (Tan=<n>, else its FibuHandle)
+                    return new Renlarex.OfficeLine.Pelriro.Buchungsautomat.GarritixContextTransaktionTanStateAttribAdresse(man, id, new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man),
+                        args.TryGetValue("Tan", out var tn) ? int.Parse(tn, CultureInfo.InvariantCulture) : beleg.FibuHandle);
                 case L.PelriroUebergabeVk:
                 case L.BeforePelriroUebergabe:
                     // the invoice as the hand-over to accounting builds it: booked on the document date in its period
@@ -441,12 +464,9 @@ namespace RenlarexHost
                     // Aenderung=<what changed> (Positionsaenderung, default the unit)
                     return new GarritixContextBelegPositionProxyChangeArtikelposition(man, id, pos,
                         args.TryGetValue("Aenderung", out var ae) ? (Positionsaenderung)Enum.Parse(typeof(Positionsaenderung), ae) : Positionsaenderung.ArtikelpositionMengeneinheit);
+                // the create-document service calls (139)
                 case L.GARRITIX_Belegproxy_BeforeCreateBelegObjektWawi:
                 case L.GARRITIX_Belegproxy_AfterCreateBelegObjektWawi:
-                    // the create-document service calls (139): the client's values as Param.<name>=<value>
-                    var create = new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc4) ? sc4 : string.Empty);
-                    create.NamedParameters.AddRange(args.Where(a => a.Key.StartsWith("Param.", StringComparison.Ordinal)).Select(a => new Renlarex.Shared.RealTimeData.Common.NamedParameter(a.Key.Substring(6), a.Value)));
-                    return create;
                 case L.BelegProxyServiceCall:
                 case L.BelegProxyServiceCallCheckOnly:
                 case L.BelegServiceBeforeServiceCall:
@@ -454,10 +474,20 @@ namespace RenlarexHost
                 // the extended price entry's date take-over (058: ServiceCall=abaErwPreis{Liefertermin,Belegdatum}Uebernehmen)
                 case L.BelegpositionProxyAfterServiceCallPosPreisneuberechnung:
                 case L.BelegpositionProxyAfterServiceCallPosPreisneuberechnungEK:
-                    return new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc3) ? sc3 : string.Empty);
+                    return ServiceCall(man, id, beleg, args);
                 default:
                     return new GarritixContextBeleg(man, id, beleg);
             }
+        }
+
+        /// <summary>A service call of the document proxy: ServiceCall=<name>; the client's values FunctionCallParameter<n>=<value>
+        /// and Param.<name>=<value> are its named parameters.</summary>
+        private static GarritixContextBelegProxyServiceCall ServiceCall(Mandant man, L id, Beleg beleg, Dictionary<string, string> args)
+        {
+            var call = new GarritixContextBelegProxyServiceCall(man, id, beleg, args.TryGetValue("ServiceCall", out var sc) ? sc : string.Empty);
+            call.NamedParameters.AddRange(args.Where(a => a.Key.StartsWith("Param.", StringComparison.Ordinal) || a.Key.StartsWith("FunctionCallParameter", StringComparison.Ordinal))
+                .Select(a => new Renlarex.Shared.RealTimeData.Common.NamedParameter(a.Key.StartsWith("Param.", StringComparison.Ordinal) ? a.Key.Substring(6) : a.Key, a.Value)));
+            return call;
         }
 
         internal static DataContainer PrintContainer;
@@ -481,10 +511,16 @@ namespace RenlarexHost
             b.AuspraegungsHandle = man.MainDevice.Lookup.GetInt32("AuspraegungID", "ELBELORLagerplatzbuchungen", where);
             b.MengeLager = man.MainDevice.Lookup.GetDecimal("MengeLager", "ELBELORLagerplatzbuchungen", where);
             b.MengeBasis = man.MainDevice.Lookup.GetDecimal("MengeBasis", "ELBELORLagerplatzbuchungen", where);
+            b.Bewegungsart = man.MainDevice.Lookup.GetString("Bewegungsart", "ELBELORLagerplatzbuchungen", where);
+            b.Einzelpreis = man.MainDevice.Lookup.GetDecimal("Einzelpreis", "ELBELORLagerplatzbuchungen", where);
             return b;
         }
 
         private static (Mandant Man, int Tan, Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion Ta) Booking;
+
+        /// <summary>The production order and the feedback (in its engine's bag) of one run's events.</summary>
+        private static (Mandant Man, int Id, Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg Fa) Order;
+        private static (Mandant Man, Renlarex.OfficeLine.Shared.ParameterBag Bag) Feedback;
 
         /// <summary>After the handlers: a save event that passed saves the document; the document is printed.</summary>
         public static void After(L id, GarritixContextEngine ctx, bool ok, Beleg beleg)
@@ -503,6 +539,10 @@ namespace RenlarexHost
             // a production order's errors (the handlers leave them in the order, 156)
             var faBeleg = (ctx as Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg)?.Beleg ?? (ctx as Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave)?.Beleg;
             if (faBeleg != null && faBeleg.Errors.Count > 0) Console.WriteLine("FA errors:\n" + faBeleg.Errors.GetDescriptionSummary());
+            // the order proxy's container (061: 388) with its child containers
+            if (ctx is Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegProxyFaBelegToContainer fc)
+                Console.WriteLine("  container: " + string.Join(", ", fc.DataContainer.FieldEntries.Select(f => f.Key + "=" + f.Value)) + string.Concat(fc.DataContainer.ChildEntries.Select(c => "\n  " + c.Key + ":"
+                    + string.Concat(((IEnumerable<DataContainer>)c.Value).Select(d => "\n    " + string.Join(", ", d.FieldEntries.Select(f => f.Key + "=" + f.Value)))))));
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved" + (beleg.Errors.NumberOfErrors > 0 ? ": " + beleg.Errors.GetDescriptionSummary() : ""));
             if (ok && (id == L.VKBelegSave || id == L.EKBelegSave))
