@@ -60,13 +60,15 @@ namespace RenlarexHost
             try
             {
                 var assemblies = HostSession.LoadPlugins(plugins);
-                // --handler <Type>: only the handlers named are customized for the lists fired (the host assigns a handler to
-                // its list definitions; 018's GARRITIXSonder takes only its batch lists)
+                // --handler <Type>[=<ListId>+…]: only the handlers named are customized, each for the lists given (else for every
+                // list fired; the host assigns a handler to its list definitions; 018's GARRITIXSonder takes only its batch lists)
+                Customized = null;
                 if (handlers.Count > 0)
                 {
-                    var keep = GarritixDefinitionManager.RegisteredHandlers.Where(h => handlers.Contains(h.GetType().Name) || handlers.Contains(h.GetType().FullName)).ToList();
+                    Customized = GarritixDefinitionManager.RegisteredHandlers.Select(h => (Handler: h, Name: handlers.FirstOrDefault(n => n.Split('=')[0] == h.GetType().Name || n.Split('=')[0] == h.GetType().FullName)))
+                        .Where(c => c.Name != null).Select(c => (c.Handler, c.Name.Contains("=") ? c.Name.Substring(c.Name.IndexOf('=') + 1).Split('+').Select(GarritixDefinitionManager.ParseListId).ToArray() : null)).ToList();
                     GarritixDefinitionManager.Clear();
-                    foreach (var h in keep) GarritixDefinitionManager.Register(h);
+                    foreach (var c in Customized) GarritixDefinitionManager.Register(c.Handler);
                 }
                 if (rest[0] == "list")
                 {
@@ -148,6 +150,9 @@ namespace RenlarexHost
             catch (Exception) { return t.Name; }
         }
 
+        /// <summary>The handlers of --handler and the lists each is customized for (null: every list).</summary>
+        private static List<(IGarritixCallback Handler, GarritixDefinitionManager.GarritixListId[] Lists)> Customized;
+
         /// <summary>garritix Id[+Id…] name=value…: the events in turn; document events share one document object, as the
         /// host's events of one document do.</summary>
         private static int FireGarritix(Mandant man, List<string> args)
@@ -167,6 +172,11 @@ namespace RenlarexHost
                                    .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
                             ?? new GarritixContextEngine(man, id);
                 foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
+                if (Customized != null)
+                {
+                    GarritixDefinitionManager.Clear();
+                    foreach (var c in Customized.Where(c => c.Lists == null || c.Lists.Contains(id))) GarritixDefinitionManager.Register(c.Handler);
+                }
                 var ok = man.ExecuteGARRITIX(id, ctx); // as the host fires it: the context gets the company and the list id
                 DocumentContexts.After(id, ctx, ok, beleg);
                 Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
