@@ -3393,8 +3393,6 @@ CREATE TABLE ELBELOROpHauptsatz (
 GO
 ALTER TABLE ELBELOREKBelege ADD FibuTAN int NULL
 GO
-ALTER TABLE ELBELORVKBelege ADD FibuTan int NULL
-GO
 ALTER TABLE ELBELOREKBelegarten ADD MitNachweisPflicht smallint NULL
 GO
 -- 018 (batch expiry from the material withdrawals) reads the batches under the ERP's view name
