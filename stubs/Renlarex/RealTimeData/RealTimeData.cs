@@ -70,7 +70,9 @@ namespace Renlarex.Shared.RealTimeData.Common
         public string Value { get; set; }
         public DataTypeSimple DataType { get; set; }
         /// <summary>The values of a list parameter (e.g. the selected rows' ids), one parameter each; a parameter given with
-        /// a value only is a list of that one value (077's capture screen reads its record key so).</summary>
+        /// a value only is a list of that one value (077's capture screen reads its record key so). Not written to JSON
+        /// (055's print documents): that one-value list would hold itself again without end.</summary>
+        [System.Runtime.Serialization.IgnoreDataMember]
         public NamedParameters ValueList
         {
             get => _valueList.Count > 0 || Value == null ? _valueList : new NamedParameters { new NamedParameter(Name, Value) };
