@@ -153,7 +153,7 @@ namespace belnetor.Sage100.Integration.Print
             var report = new ReportViewerViewModel { WaitForPrintCommand = true };
             report.OnError += (s, e) => TraceLog.LogError("Error by printing: {0}", e.Value);
             report.OnPrinting += (s, e) => TraceLog.LogVerbose("Printing...");
-            return Print(man, report, config, prmsCopy, appId);
+            return Print(man, report, config, prms, appId);
         }
 
         /// <summary>
@@ -211,7 +211,7 @@ namespace belnetor.Sage100.Integration.Print
         {
             var prmsCopy = PrepareParameters(man, config, prms);
             var report = new ReportViewerViewModel();
-            return Print(man, report, config, prmsCopy, appId);
+            return Print(man, report, config, prms, appId);
         }
 
         /// <summary>
@@ -468,9 +468,7 @@ namespace belnetor.Sage100.Integration.Print
             config.Variante = config.Report;
             var prmsCopy = GetDefaultNamedParameters(config);
             // The caller's prms are updated in place with the defaults, and the returned list
-            // holds only the defaults. Callers that keep printing with their own prms
-            // (PrintProzess) therefore get the merged set, while callers that reassign prms to the
-            // result lose their earlier entries.
+            // holds only the defaults.
             prms.Upsert(prmsCopy);
             return prmsCopy;
         }

@@ -57,6 +57,10 @@ namespace ErwDruck.Tests
                 var text = File.ReadAllText(printed);
                 Assert.Contains("Report: rptVKAuftragsbestaetigung.Sage.Wawi", text);
                 Assert.Contains("Printer: Buero", text);
+                // the queue's document, print process and user reach the report with the process's defaults
+                Assert.Contains("BelegHandle = 1", text);
+                Assert.Contains("Druckprozess = 6", text);
+                Assert.Contains("PrintUsername = sa", text);
             }
             finally { Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", null); }
         }
@@ -73,7 +77,7 @@ namespace ErwDruck.Tests
             new ErwDruckBelegeManager(man, ExecuteMode.Export).Execute();
 
             Assert.Equal(-1L, (long)Queue(man).IstExportiert);
-            Assert.True(File.Exists(Path.Combine(exportDir, "AB_5001.pdf")));
+            Assert.Contains("BelegHandle = 1", File.ReadAllText(Path.Combine(exportDir, "AB_5001.pdf")));
         }
 
         // EDR-03
@@ -107,6 +111,8 @@ namespace ErwDruck.Tests
                     var sent = File.ReadAllText(Directory.GetFiles(dir).Single());
                     Assert.Contains("To: einkauf@berger.test", sent);
                     Assert.Contains("filename=AB_5001.pdf", sent);
+                    var pdf = System.Text.RegularExpressions.Regex.Match(sent, @"filename=AB_5001\.pdf\r?\n\r?\n([\w+/=\r\n]+)").Groups[1].Value;
+                    Assert.Contains("BelegHandle = 1", System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(pdf)));
                 }
                 finally { sink.Kill(); }
             }

@@ -122,6 +122,8 @@ namespace Etikettierung.Tests
             var print = System.IO.File.ReadAllText(Assert.Single(System.IO.Directory.GetFiles(System.IO.Path.Combine(dir, "print"))));
             Assert.Contains("Report: Anlagenetikett", print);
             Assert.Contains("Printer: Zebra-01", print);
+            Assert.Contains("rpAnlageVon = A-1", print);
+            Assert.Contains("rpAnlageBis = A-9", print);
             Assert.Contains("Copies: 2", print);
         }
     }

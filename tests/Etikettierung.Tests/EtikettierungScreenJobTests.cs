@@ -60,8 +60,7 @@ namespace Etikettierung.Tests
         }
 
         // ETI-11: stock labels open a session with the user's goods-receipt label and printer; storage-place labels: a
-        // "to" place below the "from" place is raised to it, and two copies of the place label go to the report engine (035's PrintReport passes on only its default
-        // parameters, so the place range rpLagerplatzVon/Bis does not reach the report).
+        // "to" place below the "from" place is raised to it, and two copies of the place label go to the report engine with the place range.
         [Fact]
         public void Lagerbestand_AndLagerplatzEtiketten()
         {
@@ -82,6 +81,8 @@ namespace Etikettierung.Tests
             Assert.Contains("Report: Lagerplatzetikett", printed);
             Assert.Contains("Copies: 2", printed);
             Assert.Contains("Printer: Zebra-03", printed);
+            Assert.Contains("rpLagerplatzVon = 1", printed);
+            Assert.Contains("rpLagerplatzBis = 2", printed);
         }
 
         // ETI-11 (stock menu): with all twelve parameters the business process fills the label run's stock rows of connection

@@ -148,6 +148,9 @@ namespace Mde.Tests
                     var text = File.ReadAllText(printed[0]);
                     Assert.Contains("Printer: EK-AP1", text);
                     Assert.Contains("rptMdeBeleg.100000023.MDE", text);
+                    Assert.Contains("rpMdeBelID = 2612180001", text);
+                    Assert.Contains("rpSessionID = 7", text);
+                    Assert.Contains("rpMachineID = MDE01", text);
                 }
             }
             finally { Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", null); }

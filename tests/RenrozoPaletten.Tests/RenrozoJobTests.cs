@@ -96,14 +96,22 @@ namespace RenrozoPaletten.Tests
             Assert.Equal("Fertigungsauftrag 9999 konnte nicht geladen werden.", dev.ExecuteScalar<string>("select Fehler from abaPalettenEtiketten where ID = 2", null));
         }
 
-        // RNZ-33: the batch label job prints the pending batch labels (kind C) and marks them printed; serial labels stay.
+        // RNZ-33: the batch label job prints the pending batch labels (kind C) with their print job id and marks them printed;
+        // serial labels stay.
         [Fact]
         public void ChargenEtikettDruck_NurChargenetiketten()
         {
             var man = PalDatabase.Open();
             man.MainDevice.Execute("INSERT INTO abaDruckChargenSerienNr (Mandant, Artikelnummer, AuspraegungID, ChargeSerienNr, Kennzeichen, Drucker, Bericht, AnzahlEtiketten, DruckMitVorschau, IstGedruckt) "
                 + "VALUES (1, 'S-400', 0, 'SN100002', 'S', 'Etikett-01', 'Seriennummernetikett', 1, 0, 0)", null);
-            new ChargenEtikettPrintJob(man).Execute();
+            var id = man.MainDevice.ExecuteScalar<int>("select ID from abaDruckChargenSerienNr where Kennzeichen = 'C' and IstGedruckt = 0", null);
+            var dir = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "rnz33-" + Guid.NewGuid().ToString("N"));
+            Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", dir);
+            try { new ChargenEtikettPrintJob(man).Execute(); }
+            finally { Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", null); }
+            var print = System.IO.File.ReadAllText(Assert.Single(System.IO.Directory.GetFiles(dir)));
+            Assert.Contains("rpDruckJobIDVon = " + id, print);
+            Assert.Contains("rpDruckJobIDBis = " + id, print);
             Assert.Equal(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaDruckChargenSerienNr where Kennzeichen = 'C' and IstGedruckt = 0", null));
             Assert.NotEqual(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaDruckChargenSerienNr where Kennzeichen <> 'C' and IstGedruckt = 0", null));
         }

@@ -136,6 +136,8 @@ namespace WaageErp.Tests
                 var prints = Directory.GetFiles(printDir).Select(File.ReadAllText).ToList();
                 Assert.Equal(2, prints.Count);
                 Assert.All(prints, p => Assert.Contains("Report: rptWiegeschein_A4.100000023.Waage", p));
+                Assert.Contains(prints, p => p.Contains("rpProtokollId = 101"));
+                Assert.Contains(prints, p => p.Contains("rpProtokollId = 102"));
                 Assert.Equal(new[] { "101|-1", "102|-1", "103|-1", "104|0" },
                              rig.Conn.Query<string>("SELECT ProtokollId || '|' || Gedruckt FROM abaWaageProtokoll ORDER BY ProtokollId"));
             }
