@@ -231,6 +231,7 @@ namespace belnetor.Sage100.Integration.Print
             // cast to Erfassungsart.
             var belId = prms.TryGetItem("BelegHandle").Value.ToInt32();
             var erfassungsart = (Erfassungsart)(prms.Any(p => p.Name == "Erfassungsart") ? prms.TryGetItem("Erfassungsart").Value.ToInt16() : (short)0);
+            var kopieText = prms.TryGetItem("rpKopieText")?.Value;
             foreach (var druckBel in druckProcess.Drueckbelege)
             {
                 // An entry for the user beats the "*" wildcard, because OrderByDescending sorts
@@ -256,10 +257,11 @@ namespace belnetor.Sage100.Integration.Print
                 for (int i = 1; i <= druckBel.Exemplare; i++)
                 {
                     var kopie = false;
-                    // A caller-supplied "rpKopieText" wins: kopie stays false, and
-                    // GetDefaultNamedParameters then sets the value to "0" for every copy.
-                    if (!prms.Any(p => p.Name == "rpKopieText"))
+                    // A caller-supplied "rpKopieText" wins for every copy.
+                    if (kopieText == null)
                         kopie = i == 1 ? false : true;
+                    else
+                        kopie = kopieText.ToBoolean();
 
                     var config = new DruckConfig
                     {

@@ -283,9 +283,9 @@ namespace belnetor.Sage100.Wawi.ErwDruck
         {
             const string copyTextKey = "rpKopieText";
             druckbeleg.DruckProzess.Drueckbelege.ForEach(d => d.Exemplare = 1);
-            if (isCopy && !druckbeleg.NamedParameters.Any(p => p.Name == copyTextKey))
+            if (isCopy)
             {
-                druckbeleg.NamedParameters.Add(new Renlarex.Shared.RealTimeData.Common.NamedParameter { Name = copyTextKey, DataType = DataTypeSimple.String, Value = "-1" });
+                druckbeleg.NamedParameters.SetParameter(copyTextKey, "-1");
             }
             for (short i = 1; i <= anzahl; i++) _printEngine.PrintProzess(_man, druckbeleg.DruckProzess, druckbeleg.Benutzer, druckbeleg.NamedParameters, false, druckbeleg.ErwDruckDataConfig.Drucker);
             if (!isCopy) return;

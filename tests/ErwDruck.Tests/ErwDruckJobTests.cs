@@ -47,14 +47,17 @@ namespace ErwDruck.Tests
             try
             {
                 var man = Queued();
+                man.MainDevice.Execute("UPDATE abaErwDrucksteuerung SET AnzahlKopien = 1 WHERE Mandant = 1 AND ID = 1");
                 var manager = new ErwDruckBelegeManager(man, ExecuteMode.Print);
                 manager.Execute();
 
                 var row = Queue(man);
                 Assert.Equal(-1L, (long)row.IstGedruckt);
                 Assert.True(string.IsNullOrEmpty((string)row.FehlerText));
-                var printed = Directory.GetFiles(printDir).Single();
-                var text = File.ReadAllText(printed);
+                var prints = Directory.GetFiles(printDir).Select(File.ReadAllText).ToList();
+                Assert.Equal(2, prints.Count);   // the original and one copy, marked as such
+                Assert.Single(prints, p => p.Contains("rpKopieText = 0"));
+                var text = Assert.Single(prints, p => p.Contains("rpKopieText = -1"));
                 Assert.Contains("Report: rptVKAuftragsbestaetigung.Sage.Wawi", text);
                 Assert.Contains("Printer: Buero", text);
                 // the queue's document, print process and user reach the report with the process's defaults
