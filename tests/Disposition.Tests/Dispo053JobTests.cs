@@ -66,6 +66,11 @@ namespace Disposition.Tests
                 Assert.Equal("ohne", (string)rv.USER_Standort);
                 Assert.Equal(new DateTime(2027, 2, 1), conn.QuerySingle<DateTime>("select Datum from ELBELORRahmenvertragPositionen where RahmenId = @Id", new { Id = (long)rv.Id }));
                 Assert.Equal("L-100", conn.QuerySingle<string>("select A0Empfaenger from KHKEKBelege where Mandant = 1"));
+                // the contract line is entered in the supplier's sacks: 80 Sack = 2000 kg
+                var pos = conn.QuerySingle("select Mengeneinheit, Menge, MengeBasis from KHKEKBelegePositionen where Mandant = 1 and Artikelnummer = 'D-100'");
+                Assert.Equal("Sack", (string)pos.Mengeneinheit);
+                Assert.Equal(80m, Convert.ToDecimal(pos.Menge));
+                Assert.Equal(2000m, Convert.ToDecimal(pos.MengeBasis));
                 Assert.Equal(rv.Id.ToString(), conn.QuerySingle<string>("select HauptId from abaDisDisponierenResult where Mandant = 1"));
             }
         }

@@ -61,13 +61,19 @@ Public Class MdeBuildTests
         Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190012"))
     End Sub
 
-    ''' <summary>VMDE-04</summary>
+    ''' <summary>VMDE-04: the captured pallet 2003 becomes one piece of the load carrier EPAL (company default) on the
+    ''' shipping document.</summary>
     <Fact>
     Public Sub MdeBuildVersandVk_SavesTheShippingDocumentAndMarksTheMdeDocumentProcessed()
         Dim man = Open()
+        Scalar(man, "INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Basismengeneinheit, Aktiv) VALUES (1, 'EPAL', 'Europalette', 'Stk', -1)")
+        Scalar(man, "INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250200478, 0, '*', 'EPAL', 0)")
+        Scalar(man, "INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('abaPalette', 'MDE: Palette wurde versendet ', 3, 'versendet', 255, -1, 0, 0, 0)")
+        Scalar(man, "INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID) VALUES (1, 0, 2612190014, 1, 1, 0, 0, 2003, 2026, 1, 5, 5, 'VMDE')")
         Dim engine = Release(man, 2612190014L)
         Assert.Equal(0, engine.Errors.NumberOfErrors)
         Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM ELBELOREKBelege WHERE Belegkennzeichen = 'EVS' AND A0Empfaenger = 'L10001'"))
+        Assert.Equal(1D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELOREKBelegePositionen WHERE Artikelnummer = 'EPAL'")))
         Assert.Equal(1L, Count(man, "SELECT BelIdELBELOR FROM abaMdeBelege WHERE MdeBelID = 2612190014"))
     End Sub
 

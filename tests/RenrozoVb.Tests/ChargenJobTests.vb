@@ -90,8 +90,6 @@ Public Class ChargenHandlerTests
             Dim beleg As New Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf)
             Assert.True(beleg.Load(501))
             Dim pos = beleg.Positionen(0)
-            pos.UserProperties.Clear()
-            pos.UserProperties.Add(New Renlarex.OfficeLine.Engine.UserDefinedField("USER_Herkunft", "Herkunft", 255, False, Renlarex.OfficeLine.Engine.UserDefinedFieldType.StringValue, True, Nothing) With {.Value = "DE"})
             Dim id = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId.PositionSaveAfter
             Dim ex = Assert.Throws(Of OfficeLineException)(Function() New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXHandler().Entry(New Renlarex.OfficeLine.Wawi.BelegEngine.GarritixContextBelegPosition(man, id, pos)))
             Assert.Contains("USE RVB.New Methods", ex.Message)

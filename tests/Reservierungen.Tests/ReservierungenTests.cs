@@ -140,6 +140,30 @@ namespace Reservierungen.Tests
             Assert.All(positions, l => Assert.Contains("[belnetorReservierungenInfoList=", l));
         }
 
+        // RES-09: the reservation entry's service call on a line of a batch-managed article (obligation with stock, 3) lists
+        // the batches the order reserved with their stock (CH-1 15, CH-2 9 on place 10) and, in automatic mode, reserves what
+        // they still hold, earliest expiry first (CH-2 1, CH-1 3).
+        [Fact]
+        public void PrepareBeforeErfassung_ReservesFromTheReservedBatches()
+        {
+            var db = NewGxDatabase();
+            using (var man = HostSession.Open(db))
+            {
+                var conn = man.MainDevice.RealConnection;
+                conn.Execute("UPDATE ELBELORArtikel SET Chargenpflicht = 3 WHERE Mandant = 1 AND Artikelnummer = 'A-100'");
+                conn.Execute("INSERT INTO ELBELORLagerorte (Lagerkennung, Mandant, Bezeichnung) SELECT 'HL', 1, 'Hauptlager' WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerorte WHERE Mandant = 1 AND Lagerkennung = 'HL')");
+                conn.Execute("INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, IstGesperrt) VALUES (10, 1, 'HL', 'HL-10', 0)");
+                conn.Execute("INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum) VALUES (1, 'A-100', 0, 'CH-1', '2027-03-31'), (1, 'A-100', 0, 'CH-2', '2027-02-28')");
+                conn.Execute("INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 901, 10, 'A-100', 0, 24)");
+                conn.Execute("INSERT INTO ELBELORLagerplatzbestaendeChargen (Mandant, BestandsID, Charge, Menge) VALUES (1, 901, 'CH-1', 15), (1, 901, 'CH-2', 9)");
+            }
+            var output = new StringWriter();
+            // the handlers of earlier runs in this process would prepare the line once more
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear();
+            Assert.Equal(0, RunGarritix(db, output, "187", "BelID=1", "Position=1", "ServiceCall=abaReservierungenPrepareBeforeErfassung"));
+            Assert.Contains("[abaReservierungHinweisMengeReserviert=Menge ausgewählt: 4 / benötigt: 36 / offen: 32 ", output.ToString());
+        }
+
         // RES-05: deleting production order 1001 (host id 112, its order context) ends its material reservation; the sales
         // order's reservation of the same article stays.
         [Fact]

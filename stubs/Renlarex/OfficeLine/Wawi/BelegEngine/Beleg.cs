@@ -276,6 +276,11 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             return def;
         }
 
+        /// <summary>The user-field type of a column of the type <paramref name="t"/>.</summary>
+        private static UserDefinedFieldType FieldTyp(Type t)
+            => t == typeof(string) ? UserDefinedFieldType.Text : t == typeof(short) || t == typeof(bool) ? UserDefinedFieldType.SmallNumber
+               : t == typeof(int) || t == typeof(long) ? UserDefinedFieldType.Number : t == typeof(DateTime) ? UserDefinedFieldType.Dates : UserDefinedFieldType.Price;
+
         /// <summary>Reads document <paramref name="handle"/> with its positions; false when it does not exist.</summary>
         public bool Load(int handle)
         {
@@ -350,11 +355,13 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         HandleReferenz = Get<int>(r, "ReferenzBelPosID"),
                         Liefertermin = Get(r, "Liefertermin", DateTime.MinValue),
                         IstErledigt = Get<short>(r, "IstErledigt") != 0,
-                        Steuercode = Get<short>(r, "Steuercode")
+                        Steuercode = Get<short>(r, "Steuercode"),
+                        Stuecklistentyp = (Stuecklistentyp)Get<short>(r, "Stuecklistentyp")
                     };
+                    // the user fields with the type of their column
                     for (int i = 0; i < r.FieldCount; i++)
                         if (r.GetName(i).StartsWith("USER_", StringComparison.OrdinalIgnoreCase))
-                            pos.set_UserProperty(r.GetName(i), r.IsDBNull(i) ? null : r.GetValue(i));
+                            pos.UserProperties.Add(new UserDefinedField(r.GetName(i), r.GetName(i), 0, false, FieldTyp(r.GetFieldType(i)), true, null) { Value = r.IsDBNull(i) ? null : r.GetValue(i) });
                     Positionen.Add(pos);
                 }
             foreach (var pos in Positionen) pos.LoadArtikelEinheiten();
@@ -368,6 +375,15 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                             pos.Lagerplatz = pos.Lagerplatz ?? new LagerPositionCollection();
                             pos.Lagerplatz.Add(new LagerPosition { PlatzHandle = Get<int>(r, "PlatzID"), Menge = Get<decimal>(r, "Menge"), MengeBasis = Get<decimal>(r, "MengeBasis") });
                         }
+            // the parts-list lines of the positions (KHKVKBelegeStuecklisten)
+            var stuecklistenTable = Table.Replace("ELBELOR", "KHK") + "Stuecklisten";
+            if (ObjectExists(stuecklistenTable))
+                foreach (var pos in Positionen)
+                    using (var cmd = Command("SELECT * FROM " + stuecklistenTable + " WHERE Mandant = @man AND BelPosID = @pos ORDER BY BelPosStID", "man", Mandant.Id, "pos", pos.Handle))
+                    using (var r = cmd.ExecuteReader())
+                        while (r.Read())
+                            pos.Stueckliste.Add(new BelegStueckliste { Parent = pos, Handle = Get<int>(r, "BelPosStID"), BelegHandle = handle, PositionsHandle = pos.Handle,
+                                Artikelnummer = Get<string>(r, "Artikelnummer"), AuspraegungsHandle = Get<int>(r, "AuspraegungID"), MengeBasis = Get<decimal>(r, "MengeBasis") });
             // the batches of the positions (KHKVKBelegePositionenChargen / KHKEKBelegePositionenChargen), on the first stock place
             var chargenTable = Table.Replace("ELBELOR", "KHK") + "PositionenChargen";
             if (ObjectExists(chargenTable))

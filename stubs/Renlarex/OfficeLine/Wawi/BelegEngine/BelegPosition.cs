@@ -165,7 +165,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             => wirkung == PositionstypWirkung.Artikel ? Positionstyp == Positionstyp.Artikel : Positionstyp == Positionstyp.Textinformation;
 
         public void RefreshMenge() => RefreshMenge(true);
-        public LagerPositionCollection Lagerplatz { get; set; }
+        /// <summary>The stock places of the line: empty on a new line.</summary>
+        public LagerPositionCollection Lagerplatz { get; set; } = new LagerPositionCollection();
         public UserDefinedFieldCollection UserProperties { get; } = new UserDefinedFieldCollection();
         public UserPropertyAccessor UserProperty => new UserPropertyAccessor(UserProperties);
         // read by the EDIFACT tools (013)
@@ -230,8 +231,32 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             Bezeichnung1 = man.MainDevice.Lookup.GetString("Bezeichnung1", "ELBELORArtikel", where);
             Matchcode = man.MainDevice.Lookup.GetString("Matchcode", "ELBELORArtikel", where);
             LoadArtikelEinheiten();
+            if (Parent.Erfassungsart == Erfassungsart.Einkauf) LoadLieferantEinheit();
             if (string.IsNullOrEmpty(Mengeneinheit)) Mengeneinheit = HandelMengeneinheit;
             return true;
+        }
+
+        /// <summary>A purchase line is entered in the purchase unit of the document's supplier, where the supplier has the
+        /// article (ELBELORArtikelLieferant: unit, factor to the base unit, decimals).</summary>
+        private void LoadLieferantEinheit()
+        {
+            var man = Parent.Mandant;
+            using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
+            {
+                cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
+                cmd.CommandText = "SELECT Einkaufsmengeneinheit, UmrechnungsfaktorEK, DezimalstellenEK FROM ELBELORArtikelLieferant WHERE Mandant = @m AND Lieferant = @l AND Artikelnummer = @a AND AuspraegungID = @v";
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "l", Parent.A0Konto);
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "a", Artikelnummer);
+                Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "v", AuspraegungsHandle);
+                using (var r = cmd.ExecuteReader())
+                {
+                    if (!r.Read() || r.IsDBNull(0)) return;
+                    HandelMengeneinheit = r.GetString(0);
+                    UmrechnungsfaktorHandelME = r.IsDBNull(1) ? 1m : ConversionHelper.ToDecimal(r.GetValue(1));
+                    MengeHandelNks = r.IsDBNull(2) ? (short)0 : ConversionHelper.ToInt16(r.GetValue(2));
+                }
+            }
         }
 
         /// <summary>Units, conversion factors and decimals of the position's article (ELBELORArtikel).</summary>
@@ -250,7 +275,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {
                 cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
-                cmd.CommandText = "SELECT Basismengeneinheit, DezimalstellenBasis, Verkaufsmengeneinheit, UmrechnungsfaktorVK, DezimalstellenVK, VerpackungseinheitVK, UmrechnungsfaktorVPVK, UmrechnungsFaktorLME, DezimalstellenLager FROM ELBELORArtikel WHERE Mandant = @m AND Artikelnummer = @a";
+                cmd.CommandText = "SELECT Basismengeneinheit, DezimalstellenBasis, Verkaufsmengeneinheit, UmrechnungsfaktorVK, DezimalstellenVK, VerpackungseinheitVK, UmrechnungsfaktorVPVK, UmrechnungsFaktorLME, DezimalstellenLager, Chargenpflicht FROM ELBELORArtikel WHERE Mandant = @m AND Artikelnummer = @a";
                 Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
                 Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "a", Artikelnummer);
                 using (var r = cmd.ExecuteReader())
@@ -266,6 +291,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                     UmrechnungsfaktorLagerME = r.IsDBNull(7) ? 1m : ConversionHelper.ToDecimal(r.GetValue(7));
                     MengeLagerNks = r.IsDBNull(8) ? (short)0 : ConversionHelper.ToInt16(r.GetValue(8));
                     VKMengeVerpackungNks = MengeHandelNks;
+                    // the line's batch obligation is its article's
+                    ChargenPflicht = r.IsDBNull(9) ? (short)0 : ConversionHelper.ToInt16(r.GetValue(9));
                 }
             }
         }
@@ -342,6 +369,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
             p.Parent = ziel;
             p.Handle = 0;
             p.CollectionKey = System.Guid.NewGuid().ToString("N");
+            if (Lagerplatz != null && Lagerplatz.Count == 0) p.Lagerplatz = new LagerPositionCollection();
             return p;
         }
         public Renlarex.OfficeLine.Wawi.Tools.Artikelart Artikelart { get; set; }
