@@ -1,9 +1,10 @@
 using System.IO;
+using belnetor.Sage100.Integration.Data;
 using Xunit;
 
 namespace Pps.Tests
 {
-    /// <summary>The production macros of 083/085 (PPS-07, PPS-08) through the host runner.</summary>
+    /// <summary>The production macros of 083/085 (PPS-05, PPS-07, PPS-08) through the host runner.</summary>
     public class PpsMacroTests
     {
         private static string Plugin<T>() => typeof(T).Assembly.Location;
@@ -16,6 +17,25 @@ namespace Pps.Tests
             var plugin = Plugin<belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.CalcFertigungsmenge>();
             Assert.Contains("Fertigungsmenge = 10", TestHost.Run(db, "--plugin", plugin, "macro", "CalcFertigungsmenge", "FaBelegSource=1001"));
             Assert.Contains("Fertigungsmenge = 0", TestHost.Run(db, "--plugin", plugin, "macro", "CalcFertigungsmenge", "FaBelegSource=4711"));
+        }
+
+        // PPS-05: the withdrawal place chosen for order 1001 (place 2) goes to its material line of M-200, whose article asks
+        // for it; the order's head keeps its variant and text.
+        [Fact]
+        public void FertigungsauftragEntnahmeLagerplatz_SetsTheMaterialPlace()
+        {
+            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql");
+            using (var man = TestHost.Open(db))
+            {
+                man.MainDevice.Execute("IF COL_LENGTH('ELBELORArtikel', 'USER_PpsMaLagerplatzSetzen') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsMaLagerplatzSetzen smallint NULL END");
+                man.MainDevice.Execute("UPDATE ELBELORArtikel SET USER_PpsMaLagerplatzSetzen = -1 WHERE Mandant = 1 AND Artikelnummer = 'M-200'");
+                man.MainDevice.Execute("UPDATE ELBELORPpsFaBelege SET Variante = 'gross', Bezeichnung1 = 'Produkt gross' WHERE Mandant = 1 AND BelID = 1001");
+            }
+            var plugin = Plugin<belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.FertigungsauftragEntnahmeLagerplatz>();
+            Assert.Contains("macro FertigungsauftragEntnahmeLagerplatz done", TestHost.Run(db, "--plugin", plugin, "macro", "FertigungsauftragEntnahmeLagerplatz", "_Method=ExecuteEntnahmeLagerplatz", "BelID=1001", "Lagerplatz=2"));
+            Assert.Equal(2, TestHost.Scalar<int>(db, "SELECT PlatzID FROM ELBELORPpsFaBelegePositionen WHERE BelPosID = 2001"));
+            Assert.Equal("gross", TestHost.Scalar<string>(db, "SELECT Variante FROM ELBELORPpsFaBelege WHERE BelID = 1001"));
+            Assert.Equal("Produkt gross", TestHost.Scalar<string>(db, "SELECT Bezeichnung1 FROM ELBELORPpsFaBelege WHERE BelID = 1001"));
         }
 
         // PPS-08: the shipping-unit check before the total completion of order 1001 (P-100 a pallet article, blocking

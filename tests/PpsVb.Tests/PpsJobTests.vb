@@ -67,6 +67,28 @@ Public Class PpsJobTests
         End Using
     End Sub
 
+    ' VPPS-03: loading FA 1201 onto the work places pulls its sub-orders 1202 and 1203 (one structure) into it when the
+    ' company asks for it (250207839): their material lines R-10 and R-20 take the places of the sub-order lines 5201/5202,
+    ' the sub-orders are deleted.
+    <Fact>
+    Public Sub SubOrdersArePulledIntoTheMainOrder()
+        Using man = Open(_file)
+            Execute(man, "UPDATE ELBELORPpsFaBelege SET StrukturID = 1201 WHERE Mandant = 1 AND BelID IN (1201, 1202, 1203)")
+            Execute(man, "IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_IstPackstueck') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_IstPackstueck smallint NULL END")
+            Execute(man, "INSERT INTO ELBELORPpsFaBelegePositionen (BelPosID, BelID, Mandant, Position, RessourceTyp, RessourceNummer, Menge, PlatzID) VALUES (6001, 1202, 1, 1, 'MA', 'R-10', 2, 1), (6101, 1203, 1, 1, 'MA', 'R-20', 3, 2)")
+            Execute(man, "INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250207839, 0, 1, '-1', '*')")
+            Dim fa As New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man)
+            Assert.True(fa.Load(1201, True))
+            Dim mover As New FertigungsPositionMover()
+            mover.Initialize(man, fa, Nothing)
+            Assert.True(mover.UnterFaEinfuegen())
+            Assert.Equal("R-10", Scalar(man, "SELECT RessourceNummer FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND BelID = 1201 AND Position = 1"))
+            Assert.Equal("R-20", Scalar(man, "SELECT RessourceNummer FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND BelID = 1201 AND Position = 2"))
+            Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND RessourceTyp = 'UA'")))
+            Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID IN (1202, 1203)")))
+        End Using
+    End Sub
+
     ' VPPS-06: taking internal order 801 over into a production order stops where the order is asked of the host: without the
     ' PPS module CreateFertigungsauftrag gives none and the code goes on with nothing; no order is written.
     <Fact>

@@ -2,6 +2,7 @@
 // and its sub-assembly orders (Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg).
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using Renlarex.Core.Tools;
 using Renlarex.OfficeLine.Data;
 using Renlarex.OfficeLine.Engine;
@@ -27,7 +28,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         /// <summary>The handle of an order not saved yet.</summary>
         public int BelegHandleIntern { get; set; }
         /// <summary>The handles of the positions removed since loading, as a list of the expression parser (Expression.Count/Parse).</summary>
-        public string PositionenDeleted { get; set; }
+        public string PositionenDeleted { get; set; } = string.Empty;
         public int StrukturHandle { get; set; }
         public string Artikelnummer { get; set; } = string.Empty;
         public int AuspraegungsHandle { get; set; }
@@ -88,6 +89,7 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
         public void Initialize()
         {
             Positionen.Clear();
+            PositionenDeleted = string.Empty;
             Belege.Clear();
             VerursacherCollection.Clear();
             Errors.Clear();
@@ -162,6 +164,9 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 BelegHandle = belegHandle;
                 StrukturHandle = r.GetInt32("StrukturID");
                 Artikelnummer = r.GetString("Artikelnummer");
+                Variante = r.GetString("Variante");
+                Bezeichnung1 = r.GetString("Bezeichnung1");
+                Bezeichnung2 = r.GetString("Bezeichnung2");
                 Matchcode = r.GetString("Matchcode");
                 AuspraegungsHandle = r.GetInt32("AuspraegungID");
                 PlatzHandle = r.GetInt32("PlatzID");
@@ -253,7 +258,8 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
 
         public bool Save(bool mitUnterbaugruppen, bool mitTransaktion) => Save(mitUnterbaugruppen);
 
-        /// <summary>Writes the head (quantities, dates, texts), the positions' target quantities and the originators back.</summary>
+        /// <summary>Writes the head (quantities, dates, texts), the positions (number, target quantity, storage place; new ones
+        /// whole, removed ones deleted) and the originators back.</summary>
         public bool Save(bool mitUnterbaugruppen)
         {
             if (Deleted)
@@ -299,10 +305,26 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
                 uc.AppendInParameter("id", typeof(int), BelegHandle);
                 uc.ExecuteNonQuery();
             }
+            // the positions removed since loading are deleted, a new one is written under a new BelPosID
+            foreach (var h in PositionenDeleted.Split(';'))
+                if (int.TryParse(h, out var deleted))
+                {
+                    var pd = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("DELETE FROM ELBELORPpsFaBelegePositionen WHERE Mandant = @man AND BelPosID = @pos");
+                    pd.AppendInParameter("man", typeof(short), _mandant.Id);
+                    pd.AppendInParameter("pos", typeof(int), deleted);
+                    pd.ExecuteNonQuery();
+                }
+            PositionenDeleted = string.Empty;
+            short nummer = 0;
             foreach (var p in Positionen)
             {
-                var pc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelegePositionen SET Sollmenge = @soll WHERE Mandant = @man AND BelPosID = @pos");
+                if (p.BelegPositionsHandle == 0) InsertPosition(p);
+                // the positions are numbered in their order
+                p.Position = ++nummer;
+                var pc = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("UPDATE ELBELORPpsFaBelegePositionen SET Position = @nr, Sollmenge = @soll, PlatzID = @platz WHERE Mandant = @man AND BelPosID = @pos");
+                pc.AppendInParameter("nr", typeof(short), p.Position);
                 pc.AppendInParameter("soll", typeof(decimal), p.Sollmenge);
+                pc.AppendInParameter("platz", typeof(int), p.PlatzHandle);
                 pc.AppendInParameter("man", typeof(short), _mandant.Id);
                 pc.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
                 pc.ExecuteNonQuery();
@@ -333,6 +355,34 @@ namespace Renlarex.OfficeLine.Pps.Fertigungsauftrag
             }
             if (mitUnterbaugruppen) foreach (var b in Belege) b.Save(false);
             return true;
+        }
+
+        /// <summary>Writes a new position of the order (its values as BelegPosition reads them) under a new BelPosID.</summary>
+        private void InsertPosition(BelegPosition p)
+        {
+            // the next number of the counter that no position of the company holds yet
+            do
+            {
+                p.BelegPositionsHandle = _mandant.MainDevice.GetTan("ELBELORPpsFaBelegePositionen", _mandant.Id);
+                var ec = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT COUNT(*) FROM ELBELORPpsFaBelegePositionen WHERE Mandant = @man AND BelPosID = @pos");
+                ec.AppendInParameter("man", typeof(short), _mandant.Id);
+                ec.AppendInParameter("pos", typeof(int), p.BelegPositionsHandle);
+                if (ConversionHelper.ToInt32(ec.ExecuteScalar()) == 0) break;
+            } while (true);
+            p.BelegHandle = BelegHandle;
+            var values = new object[] { "BelPosID", p.BelegPositionsHandle, "BelID", BelegHandle, "Mandant", _mandant.Id, "BelIDNachfolger", p.BelegHandleNachfolgerIntern,
+                "RessourceTyp", p.RessourceTyp, "RessourceNummer", p.RessourceNummer, "AuspraegungID", p.AuspraegungsHandle, "Menge", p.Menge, "MengeNKS", p.MengeNks,
+                "Umrechnungsfaktor", p.Umrechnungsfaktor, "IstEinmalmenge", p.IstEinmalmenge, "Fertigungmenge", p.Fertigungsmenge, "Istmenge", p.IstMenge, "Preis", p.Preis,
+                "Materialteileart", p.Materialteileart, "Ruestzeittext", p.SollRuestzeitText, "Stueckzeittext", p.StueckzeitText, "Fremdfertiger", p.FremdfertigerKonto,
+                "Leistungsgrad", p.Leistungsgrad, "Schwundart", p.Schwundart, "Schwund", p.Schwund, "Dimensionstext", p.Dimensionstext, "RessourceNummerAg", p.RessourceNummerAG,
+                "Bedarfstermin", p.Bedarfstermin, "Stueckzeit", p.Stueckzeit, "Sollstarttermin", p.SollStarttermin, "Sollendtermin", p.SollEndtermin, "PositionExternAnzeige", p.PositionExternAnzeige };
+            var names = Enumerable.Range(0, values.Length / 2).Select(i => (string)values[2 * i]).ToList();
+            var ic = _mandant.MainDevice.GenericConnection.CreateSqlStringCommand("INSERT INTO ELBELORPpsFaBelegePositionen (" + string.Join(", ", names) + ") VALUES (@" + string.Join(", @", names) + ")");
+            // a date not set is written as none
+            for (int i = 0; i < names.Count; i++)
+                ic.AppendInParameter(names[i], values[2 * i + 1]?.GetType() ?? typeof(string), values[2 * i + 1] is DateTime d && d == DateTime.MinValue ? null : values[2 * i + 1]);
+            ic.ExecuteNonQuery();
+            foreach (var f in p.UserProperties.Where(f => !p.UserDefinedPropertiesChanged.ContainsKey(f.Name))) p.UserDefinedPropertiesChanged[f.Name] = f.Value;
         }
 
         /// <summary>Loads the order into capacity planning (IstEingelastet, date of loading).</summary>
