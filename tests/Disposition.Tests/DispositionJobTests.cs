@@ -15,7 +15,7 @@ namespace Disposition.Tests
         {
             var bag = new ParameterBag();
             bag.StringValues["Dispostapel"] = stapel;
-            bag.ObjectValues["Termin"] = new DateTime(2027, 1, 13);
+            bag.ObjectValues["Termin"] = new DateTime(2027, 1, 14);
             bag.ShortValues["GebindeFaktor"] = (short)(gebinde ? -1 : 0);
             bag.ShortValues["MindestBestellMenge"] = (short)(mindest ? -1 : 0);
             return bag;
@@ -36,6 +36,8 @@ namespace Disposition.Tests
                 Assert.True(engine.Errors.IsEmpty(), string.Join("; ", engine.Errors.Select(e => e.ToString())));
                 var conn = man.MainDevice.RealConnection();
                 var stapel = conn.QuerySingle<string>("select Stapelkennung from ELBELORDispoStapel where Mandant = 1");
+                // ordered in the week of 2027-01-14 (not day-exact): its Monday
+                Assert.Equal(new DateTime(2027, 1, 11), conn.QuerySingle<DateTime>("select Bestelltermin from ELBELORDispoStapel where Mandant = 1"));
                 var pos = conn.QuerySingle("select Lieferant, Menge, MengeBasis, Einzelpreis, Gesamtpreis, MengeEKEinheit from ELBELORDispoStapelPositionen where Mandant = 1 and Stapelkennung = @stapel", new { stapel });
                 Assert.Equal("L-100", (string)pos.Lieferant);
                 Assert.Equal("Sack", (string)pos.MengeEKEinheit);

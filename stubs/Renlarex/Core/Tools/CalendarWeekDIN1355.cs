@@ -17,10 +17,10 @@ namespace Renlarex.Core.Tools
         /// <summary>The week as yyyyww, e.g. 202651.</summary>
         public int ToInt32 => Year * 100 + Week;
 
-        /// <summary>The week of a number yyyyww; a larger number is read as a day (days since 1899-12-30, as the host's
-        /// ToInt32 gives a date) and gives that day's week.</summary>
+        /// <summary>The week of a number yyyyww (six digits, week 01-53); any other number is read as a day (days since
+        /// 1899-12-30, as the host's ConversionHelper.ToInt32 gives a date) and gives that day's week.</summary>
         public static CalendarWeekDIN1355 FromInt32(int value)
-            => value > 999999 || value % 100 == 0 || value % 100 > 53 ? FromDate(DateTime.FromOADate(value)) : new CalendarWeekDIN1355(value / 100, value % 100);
+            => value < 100000 || value > 999999 || value % 100 == 0 || value % 100 > 53 ? FromDate(DateTime.FromOADate(value)) : new CalendarWeekDIN1355(value / 100, value % 100);
 
         /// <summary>The Monday of the week.</summary>
         public DateTime FirstDayDate
