@@ -125,7 +125,8 @@ Public Class EdifactJobTests
     End Sub
 
     ' EDI-18: automatic frame-contract assignment of an incoming position: D10000's only contract for S-300 has ended
-    ' (its 2026 term still runs), so the position gets the "ended" warning and no contract; an article without a contract gets nothing.
+    ' (its 2026 term still runs), so the position gets the "ended" warning and no contract; an article without a contract gets
+    ' nothing; a running contract is assigned.
     <Fact>
     Public Sub Rahmenvertrag_EndedContract_WarnsWithoutAssignment()
         Using man = Open()
@@ -146,6 +147,16 @@ Public Class EdifactJobTests
             Dim ohne As New BelegPosition(beleg) With {.Artikelnummer = "A-999", .Menge = 1, .MengeBasis = 1, .Liefertermin = New Date(2026, 12, 20)}
             edi.RahmenvertragZuordnungAutomatisch(man, beleg, ohne)
             Assert.True(String.IsNullOrEmpty(ohne.DataServiceTransfer.RahmenvertragFehler))
+
+            ' the running 2027 contract 901 (400 open) is the one current contract of a February position: it is assigned
+            Using cmd = man.MainDevice.RealConnection.CreateCommand()
+                cmd.CommandText = "INSERT INTO ELBELORRahmenvertrag (Id, Mandant, Typ, Bezeichnung1, Artikelnummer, AuspraegungId, Kto, Rahmenmenge, Rahmenpreis, Wkz, Vertragsbeginn, Vertragsende, IstBeendet, Aktiv, UmrechnungsfaktorVKEK, UmrechnungsfaktorVPVKEK)" &
+                    " VALUES (901, 1, 'VK', 'Vertrag 2027', 'S-300', 0, 'D10000', 400, 0.2, 'EUR', '2027-01-01', '2027-12-31', 0, -1, 1, 1)"
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim laufend As New BelegPosition(beleg) With {.Artikelnummer = "S-300", .Menge = 5, .MengeBasis = 5, .Liefertermin = New Date(2027, 2, 10)}
+            edi.RahmenvertragZuordnungAutomatisch(man, beleg, laufend)
+            Assert.Equal(901, laufend.RahmenvertragPositionsHandle)
         End Using
     End Sub
 
