@@ -88,8 +88,8 @@ namespace Wawi2.Tests
         }
 
         // BST-03: a trade kit on the order confirmation: the form step lists the kit's elements of the selected position
-        // (as JSON for the form), the document step removes the elements the form did not keep; an unselected
-        // position is left alone.
+        // (as JSON for the form), the document step removes the elements the form did not keep; a position the entry
+        // did not mark is left alone.
         [Fact]
         public void Handelsstueckliste_FormThenDocument()
         {
@@ -99,7 +99,6 @@ namespace Wawi2.Tests
                 var auftrag = Load(man, Erfassungsart.Verkauf, 1);
                 foreach (var p in auftrag.Positionen) { p.Stuecklistentyp = Stuecklistentyp.Handel; p.InitializeStuecklistenelement("K-1", 0, 3); }
                 auftrag.Positionen[0].Bag.ShortValues["IsSelected"] = -1;
-                auftrag.Positionen[1].Bag.ShortValues["IsSelected"] = 0;
 
                 Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyServiceCall(man, L.Beleg_Service_Call, auftrag, "belnetorBelegPositionStuecklistePrepareForm")));
                 var json = auftrag.Positionen[0].GARRITIXProperties.StringValues["abaErwBelegStrgHSLElementeJson"];

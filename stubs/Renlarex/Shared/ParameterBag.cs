@@ -63,9 +63,11 @@ namespace Renlarex.OfficeLine.Shared
                 _code = code;
             }
 
+            /// <summary>A parameter the bag does not hold gives the type's empty value (0, null): the callers read a line's
+            /// marks (IsSelected) unchecked and compare them with 0.</summary>
             public override T this[string key]
             {
-                get => _values.TryGetValue(key, out var v) ? v : throw new KeyNotFoundException("Parameter '" + key + "' not found.");
+                get => _values.TryGetValue(key, out var v) ? v : default(T);
                 set
                 {
                     _values[key] = value;
