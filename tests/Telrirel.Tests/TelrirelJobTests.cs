@@ -159,7 +159,7 @@ namespace Telrirel.Tests
                 var beleg = Load(man, Erfassungsart.Verkauf, 3);
                 TelrirelBelegPelriroHadler.ResetFibu(man, beleg);
                 Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from KHKOPHauptsatz where TAN = 9001"));
-                Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select FibuHandle from KHKVKBelege where BelID = 3"));
+                Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select FibuTan from KHKVKBelege where BelID = 3"));
             }
         }
 
@@ -213,7 +213,7 @@ namespace Telrirel.Tests
                 var beleg = Load(man, Erfassungsart.Verkauf, 3);
                 var ex = Assert.ThrowsAny<Exception>(() => TelrirelBelegPelriroHadler.ResetFibu(man, beleg));
                 Assert.Contains("2026012", ex.Message);
-                Assert.Equal(9001, man.MainDevice.QueryFirstOrDefault<int>("select FibuHandle from KHKVKBelege where BelID = 3"));
+                Assert.Equal(9001, man.MainDevice.QueryFirstOrDefault<int>("select FibuTan from KHKVKBelege where BelID = 3"));
                 man.MainDevice.Execute("delete from ELBELORMandanten where Eigenschaft = 250204306");
             }
             TestHost.Run(db, "--plugin", Plugin, "garritix", "EKBelegSave", "BelID=2");

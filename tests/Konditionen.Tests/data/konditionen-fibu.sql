@@ -1,6 +1,6 @@
 -- KOND-03 on the host runner (after konditionen-seed.sql): invoice 4801 handed to accounting under transaction 812, its
 -- bonus (condition 2, 7.20) posted under transaction 41: `garritix AfterPelriroUebergabe BelID=4801` takes it back
-UPDATE ELBELORVKBelege SET FibuHandle = 812, FibuTan = 812 WHERE Mandant = 1 AND BelID = 4801
+UPDATE ELBELORVKBelege SET FibuTan = 812 WHERE Mandant = 1 AND BelID = 4801
 GO
 UPDATE abaKondVKBelPos SET Tan = 41 WHERE Mandant = 1 AND BelId = 4801 AND KonditionID = 2
 GO

@@ -16,7 +16,7 @@ GO
 -- purchase invoice 501 (accounting transaction 900) with one position of batch B1; its open item
 INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, MitNachweisPflicht) VALUES ('ERE', 'Rechnung', -1)
 GO
-INSERT INTO ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, A0Empfaenger, FibuHandle, FibuTAN) VALUES (1, 501, 'ERE', 1, '2026-12-18', 2026, 'L70000', 900, 900)
+INSERT INTO ELBELOREKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, A0Empfaenger, FibuTAN) VALUES (1, 501, 'ERE', 1, '2026-12-18', 2026, 'L70000', 900)
 GO
 INSERT INTO ELBELOREKBelegePositionen (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis) VALUES (1, 501, 5011, '1', 1, 'CH-ART', 0, 'Hackfleisch', 'kg', 10, 10)
 GO

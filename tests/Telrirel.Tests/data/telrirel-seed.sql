@@ -53,7 +53,7 @@ GO
 INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) VALUES (1, 2026012, 2026, 12, '2026-12-01', '2026-12-31', 0)
 GO
 -- an invoice handed to accounting (FiBu handle 9001) with its open item
-INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, WKz, SaveStatus, FibuHandle)
+INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, VorID, ReferenzBelID, Bearbeiter, WKz, SaveStatus, FibuTan)
 VALUES (1, 3, 'VVR', 8001, '2026-12-12', 2026, 2026012, 'D100', 1, 2, 'sa', 'EUR', 2, 9001)
 GO
 INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 3, 1)

@@ -47,7 +47,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegBasic
             using (var cmd = man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {
                 cmd.Transaction = man.MainDevice.ConnectionAdoNet.RealTransaction;
-                cmd.CommandText = "UPDATE " + (erfassungsart == Erfassungsart.Verkauf ? "ELBELORVKBelege" : "ELBELOREKBelege") + " SET FibuHandle = 0 WHERE Mandant = @m AND BelID = @b";
+                cmd.CommandText = "UPDATE " + (erfassungsart == Erfassungsart.Verkauf ? "ELBELORVKBelege" : "ELBELOREKBelege") + " SET FibuTan = 0 WHERE Mandant = @m AND BelID = @b";
                 Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "m", man.Id);
                 Renlarex.OfficeLine.Data.GenericDevice.AddParameter(cmd, "b", belId);
                 cmd.ExecuteNonQuery();

@@ -307,7 +307,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 Liefertermin = Get(r, "Liefertermin", DateTime.MinValue);
                 StatusDatum = Get(r, "StatusDatum", DateTime.MinValue);
                 Bruttobetrag = Get<decimal>(r, "Bruttobetrag");
-                FibuHandle = Get<int>(r, "FibuHandle");
+                FibuHandle = Get<int>(r, "FibuTan");
                 VKIstInteressent = Get<short>(r, "Interessent") != 0;
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
@@ -454,7 +454,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 Upsert(Table, new object[] { "Mandant", Mandant.Id, "BelID", Handle },
                     "Belegkennzeichen", Belegart?.Kennzeichen, "Belegnummer", Belegnummer, "Belegdatum", Belegdatum, "Belegjahr", Belegjahr, "Periode", Periode,
                     "A0Empfaenger", A0Konto, "VorID", VorgangsHandle, "ReferenzBelID", HandleReferenzbeleg, "Bearbeiter", Bearbeiter,
-                    "Liefertermin", Liefertermin == DateTime.MinValue ? (object)null : Liefertermin, "Bruttobetrag", Bruttobetrag, "FibuHandle", FibuHandle, "WKz", Wkz, "SaveStatus", (short)2);
+                    "Liefertermin", Liefertermin == DateTime.MinValue ? (object)null : Liefertermin, "Bruttobetrag", Bruttobetrag, "FibuTan", FibuHandle, "WKz", Wkz, "SaveStatus", (short)2);
                 // the taxation, where the table has it
                 if (Renlarex.OfficeLine.Data.Entities.EntityItem.TableColumns(dev.GenericConnection, Table).Contains("Besteuerung"))
                     Upsert(Table, new object[] { "Mandant", Mandant.Id, "BelID", Handle }, "Besteuerung", Besteuerung);
@@ -651,7 +651,7 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
         public bool PelriroUebergabe(DateTime datum)
         {
             FibuHandle = Handle;
-            return Command("UPDATE " + Table + " SET FibuHandle = @fibu WHERE Mandant = @man AND BelID = @id", "fibu", FibuHandle, "man", Mandant.Id, "id", Handle).ExecuteNonQuery() > 0;
+            return Command("UPDATE " + Table + " SET FibuTan = @fibu WHERE Mandant = @man AND BelID = @id", "fibu", FibuHandle, "man", Mandant.Id, "id", Handle).ExecuteNonQuery() > 0;
         }
         public string A0Anrede { get; set; } = string.Empty;
         public string A0Land { get; set; } = string.Empty;
