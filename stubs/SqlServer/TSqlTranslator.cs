@@ -38,6 +38,7 @@ namespace SqlServerStandIn
         private static readonly Regex SysObjects = new Regex(@"\bsys\.objects\b", Opt);
         // the older name of the same catalog (FROM sysobjects WHERE sysobjects.name = …): a table reference, not a column qualifier
         private static readonly Regex SysObjectsOld = new Regex(@"\bsysobjects\b(?!\s*\.)", Opt);
+        private static readonly Regex SysColumns = new Regex(@"\bsyscolumns\b(?!\s*\.)", Opt); // its columns: id (the table's, as sysobjects.id), name
         private static readonly Regex InfoSchemaColumns = new Regex(@"\bINFORMATION_SCHEMA\.COLUMNS\b", Opt);
         private static readonly Regex IsNull = new Regex(@"\bISNULL\s*\(", Opt);
         // a parameter plus/minus a whole number (@liefertermin - 1): days when the parameter is a date (SQLite would subtract from the text)
@@ -61,15 +62,17 @@ namespace SqlServerStandIn
         private static readonly Regex GluedNumber = new Regex(@"(?<![\w.@$#\[" + Mark + @"])(\d+)(?=[A-Za-z_])(?![eE][+-]?\d|[xX])", Opt);
         // INSERT … OUTPUT inserted.c [AS a], … VALUES (…) / SELECT …: SQLite returns the new row's columns after RETURNING
         private static readonly Regex InsertOutput = new Regex(@"^(\s*INSERT\s+INTO\s+.+?)\s+OUTPUT\s+(inserted\.[\w\[\]]+(?:\s+AS\s+\w+)?(?:\s*,\s*inserted\.[\w\[\]]+(?:\s+AS\s+\w+)?)*)\s+((?:VALUES|SELECT)\b.*?)\s*$", Opt | RegexOptions.Singleline);
-        // a column or an aggregate of a column divided by another: SQL Server divides decimal columns exactly, SQLite keeps
-        // integer-valued decimals integers (MIN(Menge) / MIN(MengeBasis) = 30 / 48 = 0)
-        private static readonly Regex RightColumnOperand = new Regex(@"^\s*(?:(?:MIN|MAX|SUM|AVG)\s*\(|[A-Za-z_]\w*\.\[?\w+\]?)", Opt);
-        private static readonly Regex LeftAggregate = new Regex(@"\b(?:MIN|MAX|SUM|AVG)\s*$", Opt);
-        private static readonly Regex LeftColumn = new Regex(@"\b[A-Za-z_]\w*\.\[?\w+\]?\s*$", Opt);
+        // a column, an aggregate or ISNULL of a column divided by another: SQL Server divides decimal columns exactly, SQLite keeps
+        // integer-valued decimals integers (MIN(Menge) / MIN(MengeBasis) = 30 / 48 = 0, ISNULL(MengeMA, 0) / MengeFM = 6 / 40 = 0)
+        private static readonly Regex RightColumnOperand = new Regex(@"^\s*(?:(?:MIN|MAX|SUM|AVG|IFNULL)\s*\(|[A-Za-z_]\w*\.\[?\w+\]?|(?!(?:CASE|NULL)\b)\[?[A-Za-z_]\w*\]?(?![\w.]|\s*\())", Opt);
+        private static readonly Regex LeftAggregate = new Regex(@"\b(?:MIN|MAX|SUM|AVG|IFNULL)\s*$", Opt);
+        private static readonly Regex LeftColumn = new Regex(@"(?<![@\w.\]])(?!END\b)(?:[A-Za-z_]\w*\.)?\[?[A-Za-z_]\w*\]?\s*$", Opt);
         private static readonly Regex TextAlias = new Regex(@"\bAS\s*(?:""text\(\)""|\[text\(\)\])\s*$", Opt);
         private static readonly Regex ForXmlPath = new Regex(@"\bFOR\s+XML\s+PATH\s*\(\s*" + Mark + @"\d+" + Mark + @"\s*\)", Opt);
         private static readonly Regex SelectWord = new Regex(@"\bSELECT\b", Opt);
         private static readonly Regex SelectItemAlias = new Regex(@"^(\s*(?:DISTINCT\s+)?)(\[?[A-Za-z_]\w*\]?)\s*=(?![=<>])\s*(.+?)\s*$", Opt | RegexOptions.Singleline);
+        // a bare column [t.]Col: SQL Server names the result as the select list writes it, SQLite as the table declares it
+        private static readonly Regex SelectItemColumn = new Regex(@"^\s*(?:DISTINCT\s+)?(?:\[?[A-Za-z_]\w*\]?\.)?\[?([A-Za-z_]\w*)\]?\s*$", Opt);
         // a binary constant 0x89AB… (a picture in a seed): SQLite's blob literal X'89AB…'
         private static readonly Regex BinaryLiteral = new Regex(@"(?<![\w.@$#])0x([0-9A-Fa-f]+)\b", Opt);
         private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
@@ -100,7 +103,8 @@ namespace SqlServerStandIn
             code = IsNull.Replace(code, "IFNULL(");
             code = SysParameters.Replace(code, "__procedure_parameters");
             code = SysObjects.Replace(code, "(SELECT name, type FROM sqlite_master)");
-            code = SysObjectsOld.Replace(code, "(SELECT name, type FROM sqlite_master) AS sysobjects");
+            code = SysObjectsOld.Replace(code, "(SELECT rowid AS id, name, type FROM sqlite_master) AS sysobjects");
+            code = SysColumns.Replace(code, "(SELECT m.rowid AS id, p.name AS name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view')) AS syscolumns");
             code = InfoSchemaColumns.Replace(code, "(SELECT 'main' AS TABLE_CATALOG, m.name COLLATE NOCASE AS TABLE_NAME, p.name COLLATE NOCASE AS COLUMN_NAME FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type IN ('table', 'view'))");
             code = LeftRightCall.Replace(code, m => "TSQL_" + m.Groups[1].Value.ToUpperInvariant() + "(");
             code = FormatCall.Replace(code, "TSQL_FORMAT(");
@@ -112,8 +116,8 @@ namespace SqlServerStandIn
             code = RewriteCast(code);
             code = RewriteOuterApply(code);
             code = MoveTop(code);
-            code = RewriteSelectAliases(code);
             code = RewriteForXmlPath(code);
+            code = RewriteSelectAliases(code);
             code = RewriteDecimalDivision(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             code = string.Join(";", code.Split(';').Select(RewriteDeleteFrom));
@@ -280,7 +284,7 @@ namespace SqlServerStandIn
         }
 
         /// <summary>
-        /// A division of two column values (a qualified column or an aggregate MIN/MAX/SUM/AVG on either side) is done exactly:
+        /// A division of two column values (a column, an aggregate MIN/MAX/SUM/AVG or ISNULL on either side) is done exactly:
         /// "a / b" becomes "a * 1.0 / b". A number literal on either side keeps SQL Server's integer division (Periode / 1000).
         /// </summary>
         private static string RewriteDecimalDivision(string code)
@@ -338,7 +342,8 @@ namespace SqlServerStandIn
             }
         }
 
-        /// <summary>T-SQL's select-list alias "name = expr" becomes "expr AS name" (SQLite would read it as a comparison).</summary>
+        /// <summary>T-SQL's select-list alias "name = expr" becomes "expr AS name" (SQLite would read it as a comparison);
+        /// a bare column gets its name as written ("t.Col AS [Col]").</summary>
         private static string RewriteSelectAliases(string code)
         {
             int from = 0;
@@ -363,9 +368,10 @@ namespace SqlServerStandIn
                 for (int k = 0; k < items.Count; k++)
                 {
                     var a = SelectItemAlias.Match(items[k]);
-                    if (!a.Success) continue;
-                    items[k] = a.Groups[1].Value + a.Groups[3].Value + " AS " + a.Groups[2].Value + " ";
-                    changed = true;
+                    var c = SelectItemColumn.Match(items[k]);
+                    if (a.Success) items[k] = a.Groups[1].Value + a.Groups[3].Value + " AS " + a.Groups[2].Value + " ";
+                    else if (c.Success) items[k] = items[k].TrimEnd() + " AS [" + c.Groups[1].Value + "] ";
+                    changed |= a.Success || c.Success;
                 }
                 if (changed) code = code.Substring(0, start) + string.Join(",", items) + code.Substring(end);
                 from = start;

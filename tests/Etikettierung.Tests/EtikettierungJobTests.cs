@@ -42,7 +42,7 @@ namespace Etikettierung.Tests
             Assert.Contains("Printer: Zebra-01", File.ReadAllText(print));
         }
 
-        // ETI-02
+        // ETI-02: the next free GTIN is written, the following one counts on; the written one is deleted again
         [Fact]
         public void NextFreeEanIsWrittenAndTheFollowingOneCountsOn()
         {
@@ -52,6 +52,8 @@ namespace Etikettierung.Tests
             Assert.Equal(1, EANFunctions.WriteEAN(man, "E-200", ean));
             Assert.Equal(ean, EANFunctions.EANNummer(man, "E-200", 0));
             Assert.Equal("4012345678925", EANFunctions.GetNextFreeEAN(man));
+            Assert.Equal(1, EANFunctions.DeleteEAN(man, "Artikelnummer", "E-200", ean));
+            Assert.Equal("", EANFunctions.EANNummer(man, "E-200", 0) ?? "");
         }
 
         // ETI-03

@@ -18,6 +18,17 @@ namespace Pps.Tests
             Assert.Contains("Fertigungsmenge = 0", TestHost.Run(db, "--plugin", plugin, "macro", "CalcFertigungsmenge", "FaBelegSource=4711"));
         }
 
+        // PPS-04: order 1001 (10, 2026-12-18 to 12-22) split in 5 proposes orders of 2 with the order's dates.
+        [Fact]
+        public void FertigungsauftraegeSplitten_ProposesOrdersWithTheDates()
+        {
+            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql");
+            var plugin = Plugin<belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.FertigungsauftraegeSplitten>();
+            var output = TestHost.Run(db, "--plugin", plugin, "macro", "FertigungsauftraegeSplitten", "_BelID=1001", "_MengeTeilen=5", "_MengeJeAuftrag=0", "_Method=MengeTeilenAfterUpdate");
+            Assert.DoesNotContain("cancelled", output);
+            Assert.Contains("Nummer=4;BelID=1001;Starttermin=2026-12-18T00:00:00;Endtermin=2026-12-22T00:00:00;Fertigungmenge=2", output);
+        }
+
         // PPS-08: the shipping-unit check before the total completion of order 1001 (P-100 a pallet article, blocking
         // mode 2) runs and lets it pass; without the order's id it cancels.
         [Fact]

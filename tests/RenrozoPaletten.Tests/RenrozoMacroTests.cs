@@ -31,6 +31,18 @@ namespace RenrozoPaletten.Tests
             Assert.NotNull(man.MainDevice.ExecuteScalar<object>("select GedrucktDatum from abaPaletten where Versandeinheit = 340123450000001014", null));
         }
 
+        // RNZ-14: rebuilding the batch usage of order 6001 (batch Q40 of 40 made from batch R6 of 6) stores the factor 6 / 40.
+        [Fact]
+        public void WareneinsatzChargeRebuild_FaktorIstMaterialJeErzeugnis()
+        {
+            var file = PalDatabase.NewFile();
+            RenlarexHost.HostSession.Seed(file, new[] { Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "rnz14-seed.sql") });
+            Assert.Equal(0, PalDatabase.Run(file, Plugins, "macro", "WareneinsatzChargeRebuild", "RebuildComplete=1", "BelID=6001", "RebuildPpsEntries=1"));
+
+            Mandant man = PalDatabase.Open(file);
+            Assert.Equal(0.15m, man.MainDevice.ExecuteScalar<decimal>("select Faktor from abaWareneinsatzChargen where BelID = 6001 and WECharge = 'R6'", null));
+        }
+
         // RNZ-50: the shipping-unit dialog opens for a sales document type with shipping units (VLF), not for VSD,
         // and always for a manual capture.
         [Fact]

@@ -85,7 +85,7 @@ namespace Wawi.Tests
             }
         }
 
-        // MUT-01: creating the change-log trigger of the logged table reads SQL Server's catalog (syscolumns, INDEX_COL) and
+        // MUT-01: creating the change-log trigger of the logged table reads SQL Server's catalog (systypes, INDEX_COL) and
         // builds a trigger with cursors: the run stops at the T-SQL stand-in there and the table stays inactive.
         [Fact]
         public void Trigger_CreateStopsAtCatalog()
@@ -94,7 +94,7 @@ namespace Wawi.Tests
             {
                 bool cancel = false; string message = null;
                 var ex = Assert.ThrowsAny<Exception>(() => MutationManager.CreateTrigger(man, false, "ELBELORLagerorte", true, ref cancel, ref message));
-                Assert.Contains("syscolumns", ex.Message);
+                Assert.Contains("systypes", ex.Message);
                 Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select Aktiv from abaMutTabellen where Tabelle = 'ELBELORLagerorte'"));
             }
         }
