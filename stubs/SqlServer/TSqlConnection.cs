@@ -61,6 +61,9 @@ namespace SqlServerStandIn
         {
             _inner.Open();
             _inner.DefaultTimeout = 60;
+            // SQL Server's default collation (Latin1_General_CI_AS) compares text without case, umlauts too: the char columns and
+            // text functions carry NOCASE (TSqlTranslator), which compares so; what is stored keeps its case
+            _inner.CreateCollation("NOCASE", CompareText);
             using (var cmd = _inner.CreateCommand())
             {
                 cmd.CommandText = "PRAGMA journal_mode=WAL; PRAGMA busy_timeout=60000; "
@@ -70,6 +73,17 @@ namespace SqlServerStandIn
             }
             SqlServerFunctions.Register(_inner);
             LoadFunctions();
+        }
+
+        /// <summary>Characters compared lower-cased (ASCII orders as SQLite's NOCASE, so its indexes stay in order).</summary>
+        private static int CompareText(string a, string b)
+        {
+            for (int i = 0; i < a.Length && i < b.Length; i++)
+            {
+                int d = char.ToLowerInvariant(a[i]) - char.ToLowerInvariant(b[i]);
+                if (d != 0) return d;
+            }
+            return a.Length - b.Length;
         }
 
         /// <summary>Inline table functions of the file, by name.</summary>

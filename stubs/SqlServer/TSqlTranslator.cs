@@ -53,6 +53,10 @@ namespace SqlServerStandIn
         private static readonly Regex AlterTable = new Regex(@"^\s*ALTER\s+TABLE\b", Opt); // ALTER TABLE … ADD c varchar(max)
         private static readonly Regex Identity = new Regex(@"\b(?:BIG|SMALL)?INT\s+IDENTITY\s*(?:\(\s*\d+\s*,\s*\d+\s*\))?(?:\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?(?:\s+(?:NON)?CLUSTERED)?", Opt);
         private static readonly Regex CharType = new Regex(@"(?<!\[)\b(N?VARCHAR|N?CHAR|N?TEXT)\b(?!\])(\s*\(\s*(?:\d+|MAX)\s*\))?", Opt); // not a [bracketed] column name such as [Text]
+        private static readonly Regex AddCharType = new Regex(@"(?<=\bADD\s+\[?\w+\]?\s+)N?(?:VARCHAR|CHAR|TEXT)\b(?:\s*\(\s*\d+\s*\))?", Opt); // ALTER TABLE t ADD c varchar(n)
+        // a text function's result compares as its text argument, by the default collation (lower(Kartennummer) IN (…))
+        private static readonly Regex TextFunction = new Regex(@"\b(?:LOWER|UPPER|LTRIM|RTRIM|TRIM|REPLACE|SUBSTRING|TSQL_LEFT|TSQL_RIGHT|IFNULL|COALESCE)\s*\(", Opt);
+        private static readonly Regex CreateIndex = new Regex(@"^\s*CREATE\s+(?:UNIQUE\s+)?(?:(?:NON)?CLUSTERED\s+)?INDEX\b", Opt);
         private static readonly Regex Clustered = new Regex(@"\b(?:NON)?CLUSTERED\b", Opt);
         private static readonly Regex OnPrimary = new Regex(@"\b(?:ON|TEXTIMAGE_ON)\s+\[?PRIMARY\]?", Opt);
         private static readonly Regex LeftRightCall = new Regex(@"\b(LEFT|RIGHT)\s*\(", Opt);
@@ -121,7 +125,8 @@ namespace SqlServerStandIn
             code = RewriteDecimalDivision(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             code = string.Join(";", code.Split(';').Select(RewriteDeleteFrom));
-            if (AlterTable.IsMatch(code)) code = Max.Replace(code, "");
+            if (AlterTable.IsMatch(code)) code = AddCharType.Replace(Max.Replace(code, ""), m => m.Value + " COLLATE NOCASE");
+            else if (!CreateTable.IsMatch(code) && !CreateIndex.IsMatch(code)) code = TextCollation(code);
             if (CreateTable.IsMatch(code))
             {
                 code = Identity.Replace(code, "INTEGER PRIMARY KEY AUTOINCREMENT");
@@ -313,6 +318,16 @@ namespace SqlServerStandIn
                 sb.Append(code[i]);
             }
             return sb.ToString();
+        }
+
+        /// <summary>Each call of a text function is followed by COLLATE NOCASE (SQLite compares an expression without one by its bytes).</summary>
+        private static string TextCollation(string code)
+        {
+            for (var m = TextFunction.Match(code); m.Success; m = TextFunction.Match(code, m.Index + m.Length))
+            {
+                if (SplitArgs(code, m.Index + m.Length, out int end).Count > 0) code = code.Insert(end + 1, " COLLATE NOCASE");
+            }
+            return code;
         }
 
         /// <summary>

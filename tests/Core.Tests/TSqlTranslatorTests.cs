@@ -12,7 +12,7 @@ namespace Core.Tests
         [InlineData("select * from dbo.T with (readuncommitted) where a = 1", "select * from T  where a = 1")]
         [InlineData("select * from [dbo].[T] t WITH (NOLOCK, ROWLOCK) join U u (nolock) on 1=1", "select * from [T] t  join U u  on 1=1")]
         [InlineData("select top 1 a from T order by a", "SELECT a AS [a] from T order by a LIMIT 1")]
-        [InlineData("select isnull((select top (2) a from T where b = 'top 5'), 0)", "select IFNULL((SELECT a AS [a] from T where b = 'top 5' LIMIT 2), 0)")]
+        [InlineData("select isnull((select top (2) a from T where b = 'top 5'), 0)", "select IFNULL((SELECT a AS [a] from T where b = 'top 5' LIMIT 2), 0) COLLATE NOCASE")]
         [InlineData("select top 5 case when a = 1 then 2 else 3 end from T", "SELECT case when a = 1 then 2 else 3 end from T LIMIT 5")]
         [InlineData("insert into T (a) values (1); select SCOPE_IDENTITY()", "insert into T (a) values (1); select last_insert_rowid()")]
         [InlineData("select a + '::' + b, N'x' -- comment", "select a || '::' || b, 'x' ")]

@@ -11,6 +11,9 @@ public class StammdatenTests(ServerFixture server)
     {
         var mitarbeiter = await server.Client.GetFromJsonAsync<JsonElement>($"api/Mitarbeiter/{ServerFixture.Conn}?userName=mde1");
         Assert.Equal("4711", mitarbeiter[0].GetProperty("nummer").GetString());
+        // SRV-22: the badge as scanned (stored as K-4711) finds the employee
+        var karte = await server.Client.PostAsJsonAsync($"api/mitarbeiter/getmitarbeiter/{ServerFixture.Conn}?nummer=", new[] { "K-4711" });
+        Assert.Equal("4711", (await karte.Content.ReadFromJsonAsync<JsonElement>()).GetProperty("nummer").GetString());
         var farben = await server.Client.GetFromJsonAsync<JsonElement>($"api/MdeFarben/get/{ServerFixture.Conn}");
         Assert.Equal("#FF0000", farben[0].GetProperty("farbeIdHex").GetString());
         var plaetze = await server.Client.GetFromJsonAsync<JsonElement>($"api/MdeArbeitsplaetze/{ServerFixture.Conn}");
