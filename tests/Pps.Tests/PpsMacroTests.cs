@@ -24,10 +24,9 @@ namespace Pps.Tests
         [Fact]
         public void FertigungsauftragEntnahmeLagerplatz_SetsTheMaterialPlace()
         {
-            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql");
+            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql", "pps-userfields.sql");
             using (var man = TestHost.Open(db))
             {
-                man.MainDevice.Execute("IF COL_LENGTH('ELBELORArtikel', 'USER_PpsMaLagerplatzSetzen') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_PpsMaLagerplatzSetzen smallint NULL END");
                 man.MainDevice.Execute("UPDATE ELBELORArtikel SET USER_PpsMaLagerplatzSetzen = -1 WHERE Mandant = 1 AND Artikelnummer = 'M-200'");
                 man.MainDevice.Execute("UPDATE ELBELORPpsFaBelege SET Variante = 'gross', Bezeichnung1 = 'Produkt gross' WHERE Mandant = 1 AND BelID = 1001");
             }
@@ -36,6 +35,17 @@ namespace Pps.Tests
             Assert.Equal(2, TestHost.Scalar<int>(db, "SELECT PlatzID FROM ELBELORPpsFaBelegePositionen WHERE BelPosID = 2001"));
             Assert.Equal("gross", TestHost.Scalar<string>(db, "SELECT Variante FROM ELBELORPpsFaBelege WHERE BelID = 1001"));
             Assert.Equal("Produkt gross", TestHost.Scalar<string>(db, "SELECT Bezeichnung1 FROM ELBELORPpsFaBelege WHERE BelID = 1001"));
+        }
+
+        // PPS-04: order 1001 (10, 2026-12-18 to 12-22) split in 5 proposes orders of 2 with the order's dates.
+        [Fact]
+        public void FertigungsauftraegeSplitten_ProposesOrdersWithTheDates()
+        {
+            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql");
+            var plugin = Plugin<belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.FertigungsauftraegeSplitten>();
+            var output = TestHost.Run(db, "--plugin", plugin, "macro", "FertigungsauftraegeSplitten", "_BelID=1001", "_MengeTeilen=5", "_MengeJeAuftrag=0", "_Method=MengeTeilenAfterUpdate");
+            Assert.DoesNotContain("cancelled", output);
+            Assert.Contains("Nummer=4;BelID=1001;Starttermin=2026-12-18T00:00:00;Endtermin=2026-12-22T00:00:00;Fertigungmenge=2", output);
         }
 
         // PPS-08: the shipping-unit check before the total completion of order 1001 (P-100 a pallet article, blocking
