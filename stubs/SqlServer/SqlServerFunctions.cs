@@ -119,6 +119,7 @@ namespace SqlServerStandIn
                     else n = (long)System.Convert.ToDecimal(value, ci);
                     return t == "bit" ? (n != 0 ? 1L : 0L) : n;
                 case "decimal": case "numeric": case "money": case "smallmoney": case "float": case "real":
+                    if (value is byte[] mb && t.EndsWith("money")) return mb.Aggregate(0L, (a, x) => (a << 8) | x) / 10000.0;
                     return value is string ds ? double.Parse(ds.Trim(), NumberStyles.Any, ci) : System.Convert.ToDouble(value, ci);
                 case "date":
                     return Format(ParseDate(value, st).Date);

@@ -469,6 +469,13 @@ namespace SqlServerStandIn
                 var args = SplitArgs(code, m.Index + m.Length, out int end);
                 var inner = args.Count == 1 ? args[0] : null;
                 int asPos = inner == null ? -1 : LastTopLevelAs(inner);
+                if (asPos >= 0 && Regex.IsMatch(inner.Substring(asPos + 2), @"^\s*(?:SMALL)?MONEY\b", RegexOptions.IgnoreCase))
+                {
+                    // a rowversion cast to money (063's version stamps) reads its 8 bytes as the amount in 1/10000
+                    code = code.Substring(0, m.Index) + "TSQL_CONVERT('money', " + inner.Substring(0, asPos) + ", NULL)" + code.Substring(end + 1);
+                    from = m.Index + 13;
+                    continue;
+                }
                 if (asPos >= 0 && DecimalType.IsMatch(inner.Substring(asPos + 2)))
                 {
                     // SQL Server divides decimals exactly; SQLite's NUMERIC keeps 100 an integer (100 / 30 = 3)
