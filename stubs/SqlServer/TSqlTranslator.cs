@@ -32,6 +32,7 @@ namespace SqlServerStandIn
         private static readonly Regex ConvertCall = new Regex(@"\bCONVERT\s*\(", Opt);
         private static readonly Regex CastCall = new Regex(@"\bCAST\s*\(", Opt);
         private static readonly Regex MaxTextType = new Regex(@"^\s*n?varchar\s*\(\s*max\s*\)\s*$", Opt);
+        private static readonly Regex MoneyType = new Regex(@"^\s*(?:SMALL)?MONEY\b", Opt);
         private static readonly Regex DecimalType = new Regex(@"^\s*(?:DECIMAL|NUMERIC|FLOAT|REAL|MONEY|SMALLMONEY)\b", Opt);
         private static readonly Regex DateType = new Regex(@"^\s*(?:SMALL)?DATE(?:TIME2?)?(?:\s*\(\s*\d+\s*\))?\s*$", Opt);
         private static readonly Regex SysParameters = new Regex(@"\bsys\.parameters\b", Opt);
@@ -469,7 +470,7 @@ namespace SqlServerStandIn
                 var args = SplitArgs(code, m.Index + m.Length, out int end);
                 var inner = args.Count == 1 ? args[0] : null;
                 int asPos = inner == null ? -1 : LastTopLevelAs(inner);
-                if (asPos >= 0 && Regex.IsMatch(inner.Substring(asPos + 2), @"^\s*(?:SMALL)?MONEY\b", RegexOptions.IgnoreCase))
+                if (asPos >= 0 && MoneyType.IsMatch(inner.Substring(asPos + 2)))
                 {
                     // a rowversion cast to money (063's version stamps) reads its 8 bytes as the amount in 1/10000
                     code = code.Substring(0, m.Index) + "TSQL_CONVERT('money', " + inner.Substring(0, asPos) + ", NULL)" + code.Substring(end + 1);
