@@ -38,12 +38,14 @@ namespace RenrozoPaletten.Tests
                 while (!Volatile.Read(ref done))
                 {
                     Thread.Sleep(500);
+                    bool seen = false;
                     foreach (var w in Xdotool("search --onlyvisible --name .").Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
                     {
                         var name = Xdotool("getwindowname " + w);
-                        if (name != "OK" && name != "") lock (titles) if (!titles.Contains(name)) titles.Add(name);
+                        if (name != "OK" && name != "") { seen = true; lock (titles) if (!titles.Contains(name)) titles.Add(name); }
                     }
-                    Xdotool("key Return");
+                    // only a box whose title was read is answered: one that opened after the search waits for the next round
+                    if (seen) Xdotool("key Return");
                 }
             }) { IsBackground = true };
             presser.Start();
