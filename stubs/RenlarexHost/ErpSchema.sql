@@ -3048,7 +3048,8 @@ CREATE VIEW ELBELOREKBelegePositionenChargen AS SELECT * FROM KHKEKBelegePositio
 GO
 -- 060/061/028 Etikettierung (labels): the label report/printer per user and mode, the gross-price flag of accounts,
 -- customer article numbers and texts, the demand originator of a production order, the language of an address,
--- the labelling flag of stock movement types and the label report/printer of document types
+-- the labelling flag of stock movement types and the label report/printer of document types; 063: the fixed assets
+-- (their asset group is a group in ELBELORGruppen) with their default label count
 CREATE TABLE USysabaUser (
     Mandant smallint NOT NULL,
     UserName varchar(255) NOT NULL,
@@ -3081,6 +3082,15 @@ GO
 ALTER TABLE ELBELOREKBelegarten ADD USER_EtikettDrucker varchar(255) NULL
 GO
 ALTER TABLE ELBELORArtikel ADD USER_EtikettPreis smallint NULL
+GO
+CREATE TABLE ELBELORAnlagen (
+    Mandant smallint NOT NULL,
+    Anlage varchar(255) NOT NULL,
+    Anlagegruppe varchar(255) NULL,
+    PRIMARY KEY (Mandant, Anlage)
+)
+GO
+ALTER TABLE ELBELORAnlagen ADD USER_Etikett smallint NULL
 GO
 ALTER TABLE ELBELORAdressen ADD USER_KundeVKPreis varchar(255) NULL
 GO

@@ -142,15 +142,19 @@ namespace Etikettierung.Tests
             Assert.Equal("Artikeletikett/Zebra-01", item.MenuBericht + "/" + item.MenuDrucker);
         }
 
-        // ETI-14
+        // ETI-14: the default label count is set on the assets in the range whose group exists; their labels print
         [Fact]
         public void AssetLabelsGoToTheReportEngineWithReportPrinterAndCount()
         {
             var dir = EtiDatabase.NewOutputFolder();
             var man = EtiDatabase.Open("eti-seed.sql");
+            Run(new MacroProcessGrundlagenAnzahlEtikettenAnlagen(), man, out var cancel, out var message, "AnlageVon=A-1", "AnlageBis=A-9",
+                "GruppeVon=", "GruppeBis=", "Anzahl=2", "WerteUeberschreiben=0");
+            Assert.False(cancel, message);
+            Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM ELBELORAnlagen WHERE USER_Etikett = 2"));
             // the macro class is internal: made as the host makes it, by its name
             var macro = (MacroProcessBase)System.Activator.CreateInstance(typeof(GetUserReportPrinter).Assembly.GetType(typeof(GetUserReportPrinter).Namespace + ".EtikettenDruckAnlagen"), true);
-            Run(macro, man, out var cancel, out _, "AnlageVon=A-1", "AnlageBis=A-9", "GruppeVon=", "GruppeBis=", "Anzahl=2",
+            Run(macro, man, out cancel, out _, "AnlageVon=A-1", "AnlageBis=A-9", "GruppeVon=", "GruppeBis=", "Anzahl=2",
                 "Bericht=Anlagenetikett", "Drucker=Zebra-01", "Vorschau=FALSE");
             Assert.False(cancel);
             var print = System.IO.File.ReadAllText(Assert.Single(System.IO.Directory.GetFiles(System.IO.Path.Combine(dir, "print"))));

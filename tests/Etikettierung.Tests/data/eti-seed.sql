@@ -32,3 +32,8 @@ GO
 -- the display text row of "no variant" (AuspraegungID 0) that the stock and production labels read
 INSERT INTO ELBELORVariantenAnzeigeTexte (Mandant, AuspraegungID, AuspraegungText) VALUES (1, 0, '')
 GO
+-- fixed assets (ETI-14): A-1 and A-2 in the asset group BGA, A-3 in a group that does not exist
+INSERT INTO ELBELORGruppen (Typ, Gruppe, Mandant, Bezeichnung) VALUES (40, 'BGA', 1, 'Betriebsausstattung')
+GO
+INSERT INTO ELBELORAnlagen (Mandant, Anlage, Anlagegruppe) VALUES (1, 'A-1', 'BGA'), (1, 'A-2', 'BGA'), (1, 'A-3', 'XXX')
+GO
