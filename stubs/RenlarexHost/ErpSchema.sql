@@ -3229,6 +3229,12 @@ ALTER TABLE KHKVKBelegeStuecklisten ADD Artikelnummer varchar(255) NULL
 GO
 ALTER TABLE KHKVKBelegeStuecklisten ADD AuspraegungID int NULL
 GO
+-- 048 049 (parts of a trade kit) and the document loader: the base quantity of a parts-list line and its factor per
+-- base unit of the position
+ALTER TABLE KHKVKBelegeStuecklisten ADD MengeBasis decimal(21,8) NULL
+GO
+ALTER TABLE KHKVKBelegeStuecklisten ADD MengeFaktor decimal(21,8) NULL
+GO
 -- 053 (Disposition RealTimeData): the AppDesigner's screen parts (metadata provider); details of a package name it in MasterName
 CREATE TABLE USysRtdParts (
     Name varchar(255) NOT NULL,

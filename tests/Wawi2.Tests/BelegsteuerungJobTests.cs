@@ -88,8 +88,8 @@ namespace Wawi2.Tests
         }
 
         // BST-03: a trade kit on the order confirmation: the form step lists the kit's elements of the selected position
-        // (as JSON for the form), the document step removes the elements the form did not keep; a position the entry
-        // did not mark is left alone.
+        // with their quantities (as JSON for the form), the document step removes the elements the form did not keep; a
+        // position the entry did not mark is left alone.
         [Fact]
         public void Handelsstueckliste_FormThenDocument()
         {
@@ -97,18 +97,20 @@ namespace Wawi2.Tests
             {
                 var handler = new GarritixHandler();
                 var auftrag = Load(man, Erfassungsart.Verkauf, 1);
-                foreach (var p in auftrag.Positionen) { p.Stuecklistentyp = Stuecklistentyp.Handel; p.InitializeStuecklistenelement("K-1", 0, 3); }
-                auftrag.Positionen[0].Bag.ShortValues["IsSelected"] = -1;
+                auftrag.Positionen[0].Stuecklistentyp = Stuecklistentyp.Handel;
+                auftrag.Positionen[0].InitializeStuecklistenelement("K-1", 0, 3);
+                auftrag.Positionen[1].Bag.ShortValues["IsSelected"] = -1;
 
                 Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyServiceCall(man, L.Beleg_Service_Call, auftrag, "belnetorBelegPositionStuecklistePrepareForm")));
-                var json = auftrag.Positionen[0].GARRITIXProperties.StringValues["abaErwBelegStrgHSLElementeJson"];
+                var json = auftrag.Positionen[1].GARRITIXProperties.StringValues["abaErwBelegStrgHSLElementeJson"];
                 Assert.Contains("\"Artikelnummer\":\"K-1\"", json);
                 Assert.Contains("\"PosArtikelnummer\":\"A-100\"", json);
-                Assert.False(auftrag.Positionen[1].GARRITIXProperties.ExistParameter("abaErwBelegStrgHSLElementeJson"));
+                Assert.Contains("\"MengeFaktor\":2.0,\"MengeBasis\":20.0", json);
+                Assert.False(auftrag.Positionen[0].GARRITIXProperties.ExistParameter("abaErwBelegStrgHSLElementeJson"));
 
                 Assert.True(handler.Entry(new Renlarex.OfficeLine.Wawi.BelegProxyEngine.GarritixContextBelegProxyServiceCall(man, L.Beleg_Service_Call, auftrag, "belnetorBelegPositionStuecklistePrepareBeleg")));
-                Assert.Equal("K-1", auftrag.Positionen[0].StuecklisteDeleted.Single().Artikelnummer);
-                Assert.Empty(auftrag.Positionen[1].StuecklisteDeleted);
+                Assert.Equal("K-1", auftrag.Positionen[1].StuecklisteDeleted.Single().Artikelnummer);
+                Assert.Empty(auftrag.Positionen[0].StuecklisteDeleted);
             }
         }
 

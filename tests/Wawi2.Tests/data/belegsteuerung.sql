@@ -103,3 +103,8 @@ GO
 -- BST-03: the display text of "no variant" that the trade-kit form lists with each element
 INSERT INTO ELBELORVariantenAnzeigeTexte (Mandant, AuspraegungID, AuspraegungText) VALUES (1, 0, '')
 GO
+-- BST-03: position 2 of the order confirmation (10 pieces) is a trade kit of two cartons K-1 per piece
+UPDATE ELBELORVKBelegePositionen SET Stuecklistentyp = 1 WHERE Mandant = 1 AND BelPosID = 102
+GO
+INSERT INTO KHKVKBelegeStuecklisten (Mandant, BelID, BelPosStID, BelPosID, Artikelnummer, AuspraegungID, MengeBasis, MengeFaktor) VALUES (1, 1, 1021, 102, 'K-1', 0, 20, 2)
+GO

@@ -383,7 +383,8 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                     using (var r = cmd.ExecuteReader())
                         while (r.Read())
                             pos.Stueckliste.Add(new BelegStueckliste { Parent = pos, Handle = Get<int>(r, "BelPosStID"), BelegHandle = handle, PositionsHandle = pos.Handle,
-                                Artikelnummer = Get<string>(r, "Artikelnummer"), AuspraegungsHandle = Get<int>(r, "AuspraegungID"), MengeBasis = Get<decimal>(r, "MengeBasis") });
+                                Artikelnummer = Get<string>(r, "Artikelnummer"), AuspraegungsHandle = Get<int>(r, "AuspraegungID"), MengeBasis = Get<decimal>(r, "MengeBasis"),
+                                MengeFaktor = Get<decimal>(r, "MengeFaktor") });
             // the batches of the positions (KHKVKBelegePositionenChargen / KHKEKBelegePositionenChargen), on the first stock place
             var chargenTable = Table.Replace("ELBELOR", "KHK") + "PositionenChargen";
             if (ObjectExists(chargenTable))
