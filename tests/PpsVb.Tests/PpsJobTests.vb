@@ -69,7 +69,7 @@ Public Class PpsJobTests
 
     ' VPPS-03: loading FA 1201 onto the work places pulls its sub-orders 1202 and 1203 (one structure) into it when the
     ' company asks for it (250207839): their material lines R-10 and R-20 take the places of the sub-order lines 5201/5202,
-    ' the sub-orders are deleted.
+    ' the sub-orders are deleted. R-10's 2 per unit of 1202 (4) become 0.8 per unit of 1201 (10): a demand of 8, not 20.
     <Fact>
     Public Sub SubOrdersArePulledIntoTheMainOrder()
         Using man = Open(_file)
@@ -84,6 +84,7 @@ Public Class PpsJobTests
             Assert.True(mover.UnterFaEinfuegen())
             Assert.Equal("R-10", Scalar(man, "SELECT RessourceNummer FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND BelID = 1201 AND Position = 1"))
             Assert.Equal("R-20", Scalar(man, "SELECT RessourceNummer FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND BelID = 1201 AND Position = 2"))
+            Assert.Equal(8D, CDec(Scalar(man, "SELECT Sollmenge FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND BelID = 1201 AND Position = 1")))
             Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelegePositionen WHERE Mandant = 1 AND RessourceTyp = 'UA'")))
             Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID IN (1202, 1203)")))
         End Using
