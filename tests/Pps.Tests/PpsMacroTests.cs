@@ -37,7 +37,7 @@ namespace Pps.Tests
             Assert.Equal("Produkt gross", TestHost.Scalar<string>(db, "SELECT Bezeichnung1 FROM ELBELORPpsFaBelege WHERE BelID = 1001"));
         }
 
-        // PPS-04: order 1001 (10, 2026-12-18 to 12-22) split in 5 proposes orders of 2 with the order's dates.
+        // PPS-04: order 1001 (10, 2026-12-18 to 12-22) split in 5 proposes orders 2 to 5 of 2 with the order's dates.
         [Fact]
         public void FertigungsauftraegeSplitten_ProposesOrdersWithTheDates()
         {
@@ -45,17 +45,20 @@ namespace Pps.Tests
             var plugin = Plugin<belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.FertigungsauftraegeSplitten>();
             var output = TestHost.Run(db, "--plugin", plugin, "macro", "FertigungsauftraegeSplitten", "_BelID=1001", "_MengeTeilen=5", "_MengeJeAuftrag=0", "_Method=MengeTeilenAfterUpdate");
             Assert.DoesNotContain("cancelled", output);
-            Assert.Contains("Nummer=4;BelID=1001;Starttermin=2026-12-18T00:00:00;Endtermin=2026-12-22T00:00:00;Fertigungmenge=2", output);
+            Assert.Contains("Nummer=5;BelID=1001;Starttermin=2026-12-18T00:00:00;Endtermin=2026-12-22T00:00:00;Fertigungmenge=2", output);
         }
 
         // PPS-08: the shipping-unit check before the total completion of order 1001 (P-100 a pallet article, blocking
-        // mode 2) runs and lets it pass; without the order's id it cancels.
+        // mode 2) with its sub-assembly cancels with 084's message for each short line (P-200: none of 12 on PR-02,
+        // P-100: 9 of 14 on PR-01); without the order's id it cancels.
         [Fact]
-        public void GesamtfertigmeldungValidator_Runs()
+        public void GesamtfertigmeldungValidator_ReportsEveryShortLine()
         {
-            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql", "pps-ve-seed.sql");
+            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql", "pps-ve-seed.sql", "pps-ve-fehlmenge.sql");
             var plugin = Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.dll");
-            Assert.Contains("macro GesamtfertigmeldungValidator done", TestHost.Run(db, "--plugin", plugin, "macro", "GesamtfertigmeldungValidator", "_FaBelID=1001", "_MitUnterbaugruppen=0"));
+            var output = TestHost.Run(db, "--plugin", plugin, "macro", "GesamtfertigmeldungValidator", "_FaBelID=1001", "_MitUnterbaugruppen=1");
+            Assert.Contains("macro GesamtfertigmeldungValidator cancelled: Ressource P-200:0: Nicht genügend Menge (benötigt: 12.00) auf Lager PR-02 vorhanden.", output);
+            Assert.Contains("Ressource P-100:0: Nicht genügend Menge (benötigt: 14.00) auf Lager PR-01 vorhanden.", output);
             Assert.Contains("macro GesamtfertigmeldungValidator cancelled", TestHost.Run(db, "--plugin", plugin, "macro", "GesamtfertigmeldungValidator", "_MitUnterbaugruppen=0"));
         }
     }

@@ -88,9 +88,9 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
                             // ones are added to the parameters.
                             Vorschlaege.Add(favTeilen);
 
-                            // Numbering starts at 2 and runs while i is below the count. A count
-                            // of 4 adds numbers 2 and 3.
-                            for (int i = 2; i < dMengeTeilen; i++)
+                            // Numbering starts at 2 and runs up to the count. A count of 4 adds
+                            // numbers 2, 3 and 4.
+                            for (int i = 2; i <= dMengeTeilen; i++)
                             {
                                 // A failure on one proposal sets cancel but does not stop the
                                 // loop.
@@ -113,13 +113,13 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
                             dMengeTeilen = 0;
 
                             // For example, 100 at 30 per order gives 3.33…, so the loop adds
-                            // numbers 2 and 3. Each proposal carries the full quantity per order.
-                            // A quantity of 0 throws and cancels.
+                            // numbers 2 and 3; 100 at 25 gives 4 and adds 2, 3 and 4. Each proposal
+                            // carries the full quantity per order. A quantity of 0 throws and cancels.
                             decimal dAnz = dMengetmp / dMengeJeAuftrag;
                             FertigungsauftraegeVorschlag favJeAuftrag = new FertigungsauftraegeVorschlag(1, iBelID, dSollStarttermin, dSollEndtermin, dMengeJeAuftrag);
                             Vorschlaege.Add(favJeAuftrag);
 
-                            for (int i = 2; i < dAnz; i++)
+                            for (int i = 2; i <= dAnz; i++)
                             {
                                 try
                                 {

@@ -121,9 +121,10 @@ namespace belnetor.Shared
 
         /// <summary>
         /// Takes another position off this one: quantity and batches (a batch missing here becomes negative),
-        /// serial numbers removed. Without <paramref name="negativErlaubt"/> a result below zero throws.
+        /// serial numbers removed. A result below zero throws only when <paramref name="negativErlaubt"/> is false
+        /// (026 passes it and catches the throw); the one-argument form lets it go below zero (084 reads the shortfall).
         /// </summary>
-        public MengePositionItem Substract(MengePositionItem menge, bool negativErlaubt = false)
+        public MengePositionItem Substract(MengePositionItem menge, bool negativErlaubt = true)
         {
             if (!negativErlaubt && menge.MengeBasis > MengeBasis)
                 throw new InvalidOperationException($"Menge {MengeBasis} kleiner als {menge.MengeBasis}");
