@@ -72,7 +72,8 @@ Public Class PalettePosReference
     Public Property PlatzId As Integer Implements IPalettePosReference.PlatzId
     Public Property BewegungsId As Integer Implements IPalettePosReference.BewegungsId
     Public Property HerstellungsDatum As DateTime Implements IPalettePosReference.HerstellungsDatum
-    Public Property ReservedLagerPos As LagerPosition Implements IPalettePosReference.ReservedLagerPos
+    ''' <summary>The stock reserved on this reference: an empty position (quantity 0) until Reserve.</summary>
+    Public Property ReservedLagerPos As New LagerPosition Implements IPalettePosReference.ReservedLagerPos
     ''' <summary>The base quantity on the position (or of the batch, when the batch is part of the key).</summary>
     Public Property MengeBasisBestand As Decimal
     Public Property MengeCalculator As New belnetor.OfficeLine.Integration.MengeCalculator

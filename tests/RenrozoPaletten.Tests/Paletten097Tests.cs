@@ -69,13 +69,23 @@ namespace RenrozoPaletten.Tests
             Assert.Equal("<keine>", man.MainDevice.ExecuteScalar<string>("select Charge2 from abaDruckChargenwechsel where Charge1 = 'C1' and Charge1Menge = 40", null));
         }
 
-        // RNZ-49: delivery notes VLS capture shipping units; a document type without the field does not.
+        // RNZ-49: delivery notes VLS capture shipping units; a document type without the field does not. On a VLS that books
+        // stock out, the entry screen of line 7101 (K-100, a shipping-unit article) gets its pallet 340123450000001014 (40
+        // reserved) and the proposed pallet 340123450000001021 of its bin with nothing reserved yet (0 of 10).
         [Fact]
         public void PalettenErfassung_Belegart()
         {
-            var man = PalDatabase.Open(NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql"));
+            var man = PalDatabase.Open(NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql", "pal-lagerbuchung-seed.sql"));
+            man.MainDevice.Execute("update ELBELORVKBelegarten set LagerbuchungWirkung = -1 where Kennzeichen = 'VLS'");
             var beleg = new Beleg(man, Erfassungsart.Verkauf);
             Assert.True(beleg.Load(7001));
+            PalettenAbfErfassungsHelper.Prepare(man, beleg, beleg.Positionen[0]);
+            var container = new DataContainer();
+            PalettenAbfErfassungsHelper.BelegPositionToContainerPosition(man, beleg.Positionen[0], container);
+            var zeilen = new System.Collections.Generic.List<string>();
+            foreach (DataContainer z in container.GetChild<DataContainerSet>("BelnetorPositionPalettenUI"))
+                zeilen.Add(z["Versandeinheit"] + " " + z["Menge"] + "/" + z["Bestand"]);
+            Assert.Equal(new[] { "340123450000001014 40/40", "340123450000001021 0/10" }, zeilen);
             Assert.True(PalettenErfassungsHelper.Validate(man, beleg));
             man.MainDevice.Execute("update ELBELORVKBelegarten set USER_MitVersandeinheitenErfassung = 0");
             Assert.False(PalettenErfassungsHelper.Validate(man, beleg));
