@@ -539,9 +539,11 @@ namespace RenlarexHost
             // a production order's errors (the handlers leave them in the order, 156)
             var faBeleg = (ctx as Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextBeleg)?.Beleg ?? (ctx as Renlarex.OfficeLine.Pps.Fertigungsauftrag.GarritixContextSave)?.Beleg;
             if (faBeleg != null && faBeleg.Errors.Count > 0) Console.WriteLine("FA errors:\n" + faBeleg.Errors.GetDescriptionSummary());
-            // the order proxy's container (061: 388) with its child containers
-            if (ctx is Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegProxyFaBelegToContainer fc)
-                Console.WriteLine("  container: " + string.Join(", ", fc.DataContainer.FieldEntries.Select(f => f.Key + "=" + f.Value)) + string.Concat(fc.DataContainer.ChildEntries.Select(c => "\n  " + c.Key + ":"
+            // the order proxy's container (061: 388) and a position's container (096: 250) with their child containers
+            var shown = (ctx as Renlarex.OfficeLine.Pps.RealTimeData.GarritixContextFertigungsbelegProxyFaBelegToContainer)?.DataContainer
+                        ?? (ctx is GarritixContextBelegPositionProxyBelegPositionToContainerPosition ? PrintContainer : null);
+            if (shown != null)
+                Console.WriteLine("  container: " + string.Join(", ", shown.FieldEntries.Select(f => f.Key + "=" + f.Value)) + string.Concat(shown.ChildEntries.Select(c => "\n  " + c.Key + ":"
                     + string.Concat(((IEnumerable<DataContainer>)c.Value).Select(d => "\n    " + string.Join(", ", d.FieldEntries.Select(f => f.Key + "=" + f.Value)))))));
             if (beleg == null) return;
             if (ctx is GarritixContextBelegBeforeSave bs && bs.DoNotSave) Console.WriteLine("DoNotSave: the document is not saved" + (beleg.Errors.NumberOfErrors > 0 ? ": " + beleg.Errors.GetDescriptionSummary() : ""));
