@@ -52,6 +52,16 @@ Public Class PalettenCollection
         Return copy
     End Function
 
+    ''' <summary>True when both hold the same pallets (by CollectionKey) with equal contents (Palette.Equals); 020 compares a
+    ''' position's pallets with those of its last save by this, so an unchanged position is not booked again.</summary>
+    Public Overloads Function Equals(ByVal other As PalettenCollection) As Boolean
+        If other Is Nothing OrElse other.Count <> Count Then Return False
+        For Each p As Palette In Me
+            If Not other.Contains(p.CollectionKey) OrElse Not p.Equals(other(p.CollectionKey)) Then Return False
+        Next
+        Return True
+    End Function
+
     ''' <summary>The stock references of all positions of all pallets (see Palette.ToPalPosReferenceCollection).</summary>
     Public Function ToPalPosReferenceCollection(ByVal sortPaletten As abaEnumPal.PalettenPosRefSortEnum) As PalettePosReferenceCollection
         Dim result As New PalettePosReferenceCollection

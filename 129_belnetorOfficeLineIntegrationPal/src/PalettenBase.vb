@@ -132,9 +132,15 @@ Public Class BehaviorConfiguration
     ''' <summary>True while the manager undoes a booking (between two Reverce calls).</summary>
     Public Property IsReversed As Boolean
 
-    ''' <summary>Switches between booking and undoing a booking.</summary>
+    ''' <summary>Switches between booking and undoing a booking: an issue (Abgang) becomes a receipt (Zugang) and back, so the
+    ''' undoing gives the quantity back; a move and the other kinds stay.</summary>
     Public Sub Reverce()
         IsReversed = Not IsReversed
+        If LagerWirkung = PalettenEnum.PalLagerWirkung.Abgang Then
+            LagerWirkung = PalettenEnum.PalLagerWirkung.Zugang
+        ElseIf LagerWirkung = PalettenEnum.PalLagerWirkung.Zugang Then
+            LagerWirkung = PalettenEnum.PalLagerWirkung.Abgang
+        End If
     End Sub
 End Class
 

@@ -24,7 +24,7 @@ Public Class PalettenJobTests
         Return CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit = " & ve & " AND Belegjahr = 2026 AND StID = 1"))
     End Function
 
-    ' VPAL-01: a sales document takes 10 of the 40 pieces of pallet 1001; the split goes through a picking document and is tracked as an issue.
+    ' VPAL-01: a sales document takes 10 of the 40 pieces of pallet 1001 (30 left); the split goes through a picking document and is tracked as an issue.
     <Fact>
     Public Sub DocumentTakesPalletPosition()
         Using man = OpenDb()
@@ -37,6 +37,7 @@ Public Class PalettenJobTests
             Assert.True(palMan.ExecuteAfterOL(), palMan.Errors.GetDescriptionSummary())
             Assert.Equal(10D, CDec(Scalar(man, "SELECT MengeBasis FROM abaKomBelegePositionen WHERE Mandant = 1 AND Artikelnummer = 'PA-100'")))
             Assert.Equal(1001L, CLng(Scalar(man, "SELECT Versandeinheit FROM abaKomBelegePositionenPal WHERE Mandant = 1")))
+            Assert.Equal(30D, Menge(man, 1001))
             ' tracked as a sales document (5) issuing (Abgang = 2) for document 1001
             Assert.Equal(2L, CLng(Scalar(man, "SELECT LagerWirkung FROM abaTrackingEvent WHERE EventTyp = 5 AND EventHauptId = 1001 AND EventTypDetaliert = 'VPA'")))
         End Using

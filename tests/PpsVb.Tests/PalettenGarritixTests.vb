@@ -1,3 +1,4 @@
+Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten
 Imports belnetor.OfficeLine.Wawi.RENROZO.Paletten.GARRITIX
 Imports Renlarex.OfficeLine.Shared.Customizing
 Imports Renlarex.OfficeLine.Wawi.BelegEngine
@@ -27,22 +28,29 @@ Public Class PalettenGarritixTests
         Return beleg
     End Function
 
-    ' VPAL-12: load (57), before save (63), the host's save, save (64): the line keeps 10 pieces of pallet 1001 split off
-    ' onto a new pallet, stored with the document.
+    ' VPAL-12: load (57), before save (63), the host's save, save (64): the unchanged line keeps its 10 pieces of pallet
+    ' 1001 and books nothing again; changed to 12, its 10 go back onto pallet 1001 (40 left) and 12 are split off onto one
+    ' new pallet, stored with the document.
     <Fact>
     Public Sub SaveKeepsDocumentPallets()
         Using man = Open(_file)
             Dim handler As New GARRITIXHandler()
             Dim beleg = LoadBeleg(man, 1201)
             Assert.True(handler.Entry(New GarritixContextBeleg(man, Id(57), beleg)))
-            Dim beforeSave As New GarritixContextBelegBeforeSave(man, Id(63), beleg)
-            Assert.True(handler.Entry(beforeSave))
-            Assert.False(beforeSave.DoNotSave, beleg.Errors.GetDescriptionSummary())
-            Assert.True(beleg.Save())
-            Assert.True(handler.Entry(New GarritixContextBeleg(man, Id(64), beleg)))
+            For Each menge In {10D, 12D}
+                CType(PalettenDataProvider.GetPaletten(man, beleg.Positionen(0))("1001:2026").Positionen(0), PalettePosition).SetMenge(menge)
+                Dim beforeSave As New GarritixContextBelegBeforeSave(man, Id(63), beleg)
+                Assert.True(handler.Entry(beforeSave))
+                Assert.False(beforeSave.DoNotSave, beleg.Errors.GetDescriptionSummary())
+                Assert.True(beleg.Save())
+                Assert.True(handler.Entry(New GarritixContextBeleg(man, Id(64), beleg)))
+                If menge = 10D Then Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaKomBelege")))
+            Next
+            Assert.Equal(1L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaKomBelege")))
+            Assert.Equal(38D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Mandant = 1 AND Versandeinheit = 1001 AND StID = 1")))
             Dim ve = CLng(Scalar(man, "SELECT Versandeinheit FROM abaVKPalettenPos WHERE Mandant = 1 AND BelID = 1201 AND BelPosID = 1201"))
             Assert.NotEqual(1001L, ve)
-            Assert.Equal(10D, CDec(Scalar(man, "SELECT MengeBasis FROM abaVKPalettenPos WHERE Mandant = 1 AND BelID = 1201 AND BelPosID = 1201")))
+            Assert.Equal(12D, CDec(Scalar(man, "SELECT MengeBasis FROM abaVKPalettenPos WHERE Mandant = 1 AND BelID = 1201 AND BelPosID = 1201")))
             ' tracked as an issue (Abgang = 2) of the sales document type VPA
             Assert.Equal(2L, CLng(Scalar(man, "SELECT LagerWirkung FROM abaTrackingEvent WHERE EventTyp = 5 AND EventHauptId = 1201 AND IstReverced = 0")))
         End Using
