@@ -381,14 +381,16 @@ Partial Public Class KomBelegManager
     End Sub
 
     ' The position's target on the mixed pallet (what trackResultPalette and the save read), with the picked quantity,
-    ' which is taken off the source's master copy (looked up by its key: a caller may pass a copy); the pallet's release
-    ' state follows the batches and the source pallet.
+    ' which is taken off the source's master copy (looked up by its key: a caller may pass a copy); a mixed pallet without
+    ' a place stands where executeLagerbuchungen books the position to; the pallet's release state follows the batches
+    ' and the source pallet.
     Private Sub add2Mischpalette(komPos As KomBelegPosition, sourcePalPos As PalettePosition)
         Dim zielPos As PalettePosition = _komBeleg.ResultPalette.AddPosition(0)
         zielPos.Artikelnummer = komPos.Artikelnummer
         zielPos.AuspraegungID = komPos.AuspraegungID
         zielPos.SetMenge(komPos.ToLagerPosition, komPos.Collis)
         komPos.ZielPalettePosition = zielPos
+        If _komBeleg.ResultPalette.LagerplatzID = 0 Then _komBeleg.ResultPalette.LagerplatzID = komPos.ZielLagerplatzID
         If sourcePalPos IsNot Nothing Then _parent.GetPalettePosStamm(sourcePalPos.Versandeinheit, sourcePalPos.Belegjahr, sourcePalPos.StID).Substract(komPos.ToLagerPosition, komPos.Collis)
         updateFreigabeStatus(komPos, sourcePalPos)
     End Sub

@@ -77,15 +77,17 @@ Public Class MdeBuildTests
         Assert.Equal(1L, Count(man, "SELECT BelIdELBELOR FROM abaMdeBelege WHERE MdeBelID = 2612190014"))
     End Sub
 
-    ''' <summary>VMDE-05</summary>
+    ''' <summary>VMDE-05: the 5 pieces are picked from the captured pallet 2001 (10), which keeps 5.</summary>
     <Fact>
     Public Sub MdeBuildKomm_BuildsThePickingDocumentOnAPalletAndQueuesItsLabel()
         Dim man = Open()
+        Scalar(man, "INSERT INTO abaMdeBelegePositionenReferenzPal (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosPalID, ReferenzBelPosID, ReferenzBelPosStID, Versandeinheit, Belegjahr, StID, Menge, MengeBasis, MachineID) VALUES (1, 0, 2612190015, 1, 1, 0, 0, 2001, 2026, 1, 5, 5, 'VMDE')")
         Dim engine = Release(man, 2612190015L)
         Assert.Equal(0, engine.Errors.NumberOfErrors)
         Assert.Equal("D10001", Scalar(man, "SELECT A0Empfaenger FROM abaKomBelege"))
         Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM abaKomBelegePositionen WHERE Artikelnummer = 'A-100'")))
-        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Artikelnummer = 'A-100' AND MengeBasis = 5"))
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Artikelnummer = 'A-100' AND MengeBasis = 5 AND Versandeinheit <> 2001"))
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 2001")))
         Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaDruckPaletten"))
     End Sub
 

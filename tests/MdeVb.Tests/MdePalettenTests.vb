@@ -115,13 +115,18 @@ Public Class MdePalettenTests
         Assert.Equal(-1L, Count(man, "SELECT IstBearbeitet FROM abaMdeBelege WHERE MachineID = 'VMDP' AND MdeBelID = 2612190210"))
     End Sub
 
-    ''' <summary>VMDE-23: the whole pallet is moved to the picking place (IU) and packed onto a new pallet there.</summary>
+    ''' <summary>VMDE-23: 4 of pallet 2010's 10 are split off, moved to the picking place (IU) and packed onto a new pallet
+    ''' there; 2010 keeps 6.</summary>
     <Fact>
-    Public Sub PalInPalOnlineKomm_MovesTheWholePalletAndPacksItOntoANewPallet()
+    Public Sub PalInPalOnlineKomm_SplitsThePickedQuantityOffAndPacksItOntoANewPallet()
         Dim man = Open()
+        For Each t In {"abaMdeBelegePositionen", "abaMdeBelegePositionenReferenz", "abaMdeBelegePositionenReferenzPal"}
+            Scalar(man, "UPDATE " & t & " SET Menge = 4, MengeBasis = 4 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190211 AND MdeBelPosID = 1")
+        Next
         Release(man, 2612190211L)
-        Assert.Equal(10D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'IU' AND HerkunftsLPKennung = 11 AND ZielLPKennung = 21")))
-        Dim vater = Count(man, "SELECT VaterVersandeinheit FROM abaPaletten WHERE Versandeinheit = 2010")
+        Assert.Equal(4D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'IU' AND HerkunftsLPKennung = 11 AND ZielLPKennung = 21")))
+        Assert.Equal(6D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 2010")))
+        Dim vater = Count(man, "SELECT p.VaterVersandeinheit FROM abaPaletten p JOIN abaPalettenPos pp ON pp.Versandeinheit = p.Versandeinheit WHERE pp.Artikelnummer = 'A-100' AND pp.MengeBasis = 4 AND p.LagerplatzID = 21")
         Assert.Equal(21L, Count(man, "SELECT LagerplatzID FROM abaPaletten WHERE Versandeinheit = " & vater))
     End Sub
 
