@@ -23,7 +23,9 @@ CREATE TABLE abaPalettenEtiketten (
     IstImportiert smallint NULL,
     ImportiertAm datetime NULL,
     Status smallint NULL,
-    Fehler varchar(4000) NULL
+    Fehler varchar(4000) NULL,
+    PalID int NULL,
+    IstGeloescht smallint NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE abaPalettenEtikettenJobs (
