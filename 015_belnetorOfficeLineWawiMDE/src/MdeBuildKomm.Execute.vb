@@ -1,6 +1,6 @@
 ' The engine run of MdeBuildKomm (IMdeBuildEngine.Prepare/Execute, as MdeBuildEngineFactory starts it): the document is
-' prepared, then the picking document is set up, gets one picking position per MDE position and is saved in its own
-' transaction.
+' prepared, then the picking document is set up, gets one picking position per MDE article position and is saved in its
+' own transaction.
 Partial Public Class MdeBuildKomm
 
     ''' <summary>
@@ -11,9 +11,15 @@ Partial Public Class MdeBuildKomm
         MdeBelegVorbereiten()
     End Sub
 
+    ''' <summary>
+    ''' Only article lines are picked, as in MdeBuildLager/MdeBuildPps. With picking runs (end markers), Prepare
+    ''' (prepareZwischenKommissionierung) has already put every article line on its run's picking document: those are saved.
+    ''' </summary>
     Public Overrides Sub Execute()
-        If Not InitBeleg(Nothing) Then Return
+        Dim vorbereitet As Boolean = PalettenManager.KommBelegManager.KomBelege.Count > 0
+        If Not vorbereitet AndAlso Not InitBeleg(Nothing) Then Return
         For Each mdePos As MdeBelegPosition In MdeBeleg.MdePositionen
+            If vorbereitet OrElse mdePos.lPosType <> MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel Then Continue For
             If Not KomAddPosition(mdePos) Then Return
         Next
         KomSaveBeleg(AutoVerarbeiten, True)

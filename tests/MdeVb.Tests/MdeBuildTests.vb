@@ -91,13 +91,42 @@ Public Class MdeBuildTests
         Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaDruckPaletten"))
     End Sub
 
-    ''' <summary>VMDE-06: the counted quantity is booked in (movement ZV) on the counted place.</summary>
+    ''' <summary>VMDE-05 with a picking run (vmde-zwkomm-seed.sql): the start marker is no article, the run's 6 A-100 and
+    ''' 4 A-200 go once from pallet 1951 onto the end marker's new pallet on its place 21.</summary>
     <Fact>
-    Public Sub BestandKorrektur_BooksTheCountedQuantityInOnItsPlace()
+    Public Sub MdeBuildKomm_PicksTheRunOntoTheNewPalletOfItsEndMarker()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190051L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaKomBelege"))
+        Assert.Equal(12D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 1951 AND StID = 1")))
+        Assert.Equal(8D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 1951 AND StID = 2")))
+        Assert.Equal("A-100:6,A-200:4", Scalar(man, "SELECT GROUP_CONCAT(pp.Artikelnummer || ':' || pp.MengeBasis) FROM (SELECT pp.* FROM abaPalettenPos pp JOIN abaPaletten p ON p.Versandeinheit = pp.Versandeinheit AND p.Belegjahr = pp.Belegjahr WHERE p.LagerplatzID = 21 AND p.IstInBestand = -1 ORDER BY pp.Artikelnummer) pp"))
+        Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190051"))
+    End Sub
+
+    ''' <summary>VMDE-05 with two picking runs: each run's article goes to its own end marker's pallet, one picking document
+    ''' each.</summary>
+    <Fact>
+    Public Sub MdeBuildKomm_PutsEachRunOnThePalletOfItsOwnEndMarker()
+        Dim man = Open()
+        Dim engine = Release(man, 2612190053L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(2L, Count(man, "SELECT COUNT(*) FROM abaKomBelege"))
+        Assert.Equal("A-100:6|A-200:4", Scalar(man, "SELECT GROUP_CONCAT(x, '|') FROM (SELECT GROUP_CONCAT(pp.Artikelnummer || ':' || pp.MengeBasis) AS x FROM abaPalettenPos pp JOIN abaPaletten p ON p.Versandeinheit = pp.Versandeinheit AND p.Belegjahr = pp.Belegjahr WHERE p.LagerplatzID = 21 AND p.IstInBestand = -1 GROUP BY p.Versandeinheit ORDER BY x)"))
+        Assert.Equal(14D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 11 AND Artikelnummer = 'A-100'")))
+    End Sub
+
+    ''' <summary>VMDE-06: the whole stock of the counted place (20) is booked out (movement EV) and the counted quantity
+    ''' booked in (ZV), so the place holds the count.</summary>
+    <Fact>
+    Public Sub BestandKorrektur_SetsTheStockOfThePlaceToTheCountedQuantity()
         Dim man = Open()
         Dim engine = Release(man, 2612190017L)
         Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(20D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'EV' AND Artikelnummer = 'A-100' AND HerkunftsLPKennung = 11")))
         Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'ZV' AND ZielLPKennung = 11")))
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 11 AND Artikelnummer = 'A-100'")))
         Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190017"))
     End Sub
 
