@@ -177,6 +177,7 @@ Public Class BestandKorrektur
 
         Dim lagerplatzBuhung As belnetorLagerplatzBuchung = Nothing
         lagerplatzBuhung = belnetor.OfficeLine.Integration.LagerHelper.CreateLagerPlatzBuchung(Man, ah, lagerposBestand, LAGERBEWEGUNGSART_ENTNAHME, "", platzId, 0)
+        _lagerplatzBuchungenEntnahme.GetLagerplatzBuchungen(artikel, auspraegungId, platzId).Add(lagerplatzBuhung)
 
         prepareBestandEntnahmePaletten(lagerplatzBuhung)
     End Sub
