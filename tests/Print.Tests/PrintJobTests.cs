@@ -290,8 +290,8 @@ namespace Print.Tests
         }
     
         // 012 export of one document: a document type whose export mode is "no export" counts as done without printing;
-        // with "always" the export reads the extended print settings (054's abaErwDrucksteuerungGrundlagen, not in this
-        // build) and reports failure.
+        // with "always" the export reads the extended print settings (012's abaErwDrucksteuerungGrundlagen; no row here)
+        // and reports failure.
         [Fact]
         public void PrintFunctionsAbf_ExportModus()
         {
