@@ -204,17 +204,9 @@ CREATE TABLE abaVerpackVerordnungRecalc (
     GesamtpreisInternEW decimal(28,8) NULL
 );
 GO
--- Batch input chain that 104's RessourcenHelper reads (the columns it uses)
-CREATE TABLE abaRvbWareneinsatzChargenIn (
-    Mandant smallint NULL,
-    BelID int NULL,
-    WEArtikelnummer nvarchar(255) NULL,
-    WEAuspraegungID int NULL,
-    LevelIndex nvarchar(255) NULL,
-    KeyValueFirstLevel nvarchar(255) NULL,
-    KeyValueLevel nvarchar(max) NULL,
-    FaktorToFirstLevel decimal(28,12) NULL
-);
+-- Batch input chain that 104's RessourcenHelper reads without arguments: 025's abaRvbWareneinsatzChargenIn with every
+-- product of every company as a first level
+CREATE VIEW abaRvbWareneinsatzChargenIn AS SELECT * FROM abaRvbWareneinsatzChargenIn(NULL, NULL, 0)
 GO
 -- Resources of an article over all bill-of-material levels (a view on the ERP side; here the columns 104 reads)
 CREATE TABLE abaVwVerpackungsverordnungRessourcenRekursiv (

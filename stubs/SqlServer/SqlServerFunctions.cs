@@ -30,6 +30,17 @@ namespace SqlServerStandIn
                 var from = (int)start - 1;
                 return (object)(t.Substring(0, from) + Convert.ToString(ins, CultureInfo.InvariantCulture) + t.Substring(Math.Min(t.Length, from + (int)length)));
             }, true);
+            // the XML split idiom (TSqlTranslator): each part of a path TRY_CONVERT to int, the parts that are none left out
+            c.CreateFunction("TSQL_INTPATH", (object a, string split, string join) =>
+            {
+                if (IsNull(a)) return null;
+                var parts = Convert.ToString(a, CultureInfo.InvariantCulture).Split(new[] { split }, StringSplitOptions.None)
+                                   .Select(p => p.Trim().Length == 0 ? "0" : int.TryParse(p.Trim(), NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, out var n) ? n.ToString(CultureInfo.InvariantCulture) : null)
+                                   .Where(p => p != null).ToList();
+                return parts.Count == 0 ? null : string.Join(join, parts);
+            }, true);
+            // USER_NAME(id): the name of a database principal (sys.database_principals, filled by a seed)
+            c.CreateFunction("USER_NAME", (object id) => UserName(c, id));
             c.CreateFunction("REVERSE", (object a) => IsNull(a) ? null : (object)new string(Convert.ToString(a, CultureInfo.InvariantCulture).Reverse().ToArray()), true);
             c.CreateFunction("DATEADD", (string part, long n, object date) => IsNull(date) ? null : Format(DateAdd(part, n, ToDate(date))), true);
             // value + n as T-SQL does it: a datetime moves by n days, a number adds n
@@ -73,6 +84,16 @@ namespace SqlServerStandIn
                 cmd.CommandText = "SELECT 1 FROM sqlite_master WHERE name = '__procedures'";
                 if (cmd.ExecuteScalar() == null) return null;
                 cmd.CommandText = "SELECT -rowid FROM __procedures WHERE Name = $n COLLATE NOCASE";
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        private static object UserName(SqliteConnection c, object id)
+        {
+            using (var cmd = c.CreateCommand())
+            {
+                cmd.CommandText = "SELECT name FROM __database_principals WHERE principal_id = $i";
+                cmd.Parameters.AddWithValue("$i", id ?? DBNull.Value);
                 return cmd.ExecuteScalar();
             }
         }

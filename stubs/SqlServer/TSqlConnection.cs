@@ -68,7 +68,10 @@ namespace SqlServerStandIn
             {
                 cmd.CommandText = "PRAGMA journal_mode=WAL; PRAGMA busy_timeout=60000; "
                                   + "CREATE TABLE IF NOT EXISTS __dbts (v INTEGER NOT NULL); INSERT INTO __dbts SELECT 1000 WHERE NOT EXISTS (SELECT 1 FROM __dbts); "
-                                  + "CREATE TABLE IF NOT EXISTS __procedure_parameters (object_id INTEGER, procedure_name TEXT COLLATE NOCASE, name TEXT, parameter_id INTEGER);";
+                                  + "CREATE TABLE IF NOT EXISTS __procedure_parameters (object_id INTEGER, procedure_name TEXT COLLATE NOCASE, name TEXT, parameter_id INTEGER); "
+                                  // sys.database_principals / sys.database_role_members: the users and roles a seed gives
+                                  + "CREATE TABLE IF NOT EXISTS __database_principals (principal_id INTEGER PRIMARY KEY, name TEXT NOT NULL COLLATE NOCASE, type TEXT NOT NULL DEFAULT 'S', is_fixed_role INTEGER NOT NULL DEFAULT 0); "
+                                  + "CREATE TABLE IF NOT EXISTS __database_role_members (role_principal_id INTEGER NOT NULL, member_principal_id INTEGER NOT NULL);";
                 cmd.ExecuteNonQuery();
             }
             SqlServerFunctions.Register(_inner);

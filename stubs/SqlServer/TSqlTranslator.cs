@@ -80,6 +80,18 @@ namespace SqlServerStandIn
         private static readonly Regex SelectItemColumn = new Regex(@"^\s*(?:DISTINCT\s+)?(?:\[?[A-Za-z_]\w*\]?\.)?\[?([A-Za-z_]\w*)\]?\s*$", Opt);
         // a binary constant 0x89AB… (a picture in a seed): SQLite's blob literal X'89AB…'
         private static readonly Regex BinaryLiteral = new Regex(@"(?<![\w.@$#])0x([0-9A-Fa-f]+)\b", Opt);
+        // the XML split idiom that normalises a dotted path ("0.0001.0002" -> "0.1.2": each part TRY_CONVERT to int, joined again):
+        // STUFF((SELECT '.' + CONVERT(varchar(n), TRY_CONVERT(int, T.N.value('.', …))) FROM (SELECT CAST('<x><i>' + REPLACE(col, '.',
+        // '</i><i>') + '</i></x>' AS xml) AS X) AS A CROSS APPLY A.X.nodes('/x/i') AS T(N) FOR XML PATH(''), TYPE).value('.', …), 1, 1, '')
+        private static readonly Regex XmlSplitPath = new Regex((@"\bSTUFF\s*\(\s*\(\s*SELECT\s+(?<join>§)\s*\+\s*CONVERT\s*\(\s*N?VARCHAR\s*\(\s*\d+\s*\)\s*,\s*TRY_CONVERT\s*\(\s*INT\s*,"
+            + @"\s*\w+\.\w+\.value\s*\(\s*§\s*,\s*§\s*\)\s*\)\s*\)\s*FROM\s*\(\s*SELECT\s+CAST\s*\(\s*§\s*\+\s*REPLACE\s*\(\s*(?<col>[\w.\[\]]+)\s*,\s*(?<split>§)\s*,\s*§\s*\)"
+            + @"\s*\+\s*§\s+AS\s+XML\s*\)\s*AS\s+\w+\s*\)\s*AS\s+\w+\s+CROSS\s+APPLY\s+\w+\.\w+\.nodes\s*\(\s*§\s*\)\s*AS\s+\w+\s*\(\s*\w+\s*\)\s*FOR\s+XML\s+PATH\s*\(\s*§\s*\)"
+            + @"\s*,\s*TYPE\s*\)\s*\.\s*value\s*\(\s*§\s*,\s*§\s*\)\s*,\s*1\s*,\s*1\s*,\s*§\s*\)").Replace("§", Mark + @"\d+" + Mark), Opt);
+        // GETDATE() is read once per statement (SQL Server): each call of a statement gets the same time, put in as a literal
+        private static readonly Regex GetDate = new Regex(@"\bGETDATE\s*\(\s*\)", Opt);
+        private static readonly Regex Definition = new Regex(@"^\s*(?:CREATE|ALTER)\b", Opt);
+        // the database's roles and their members (056 UserData): tables of the stand-in that a seed fills
+        private static readonly Regex SysRoles = new Regex(@"\bsys\.(database_principals|database_role_members)\b", Opt);
         private static readonly Regex ColumnPlusDays = new Regex(@"^\s*([A-Za-z_\[][\w\.\[\]]*)\s*([-+])\s*(\d+)\s*$", Opt);
 
         /// <summary>Translates one T-SQL batch (one or more statements) into SQLite SQL.</summary>
@@ -90,6 +102,13 @@ namespace SqlServerStandIn
             var code = Protect(sql, literals);
             for (int i = 0; i < literals.Count; i++) literals[i] = CanonicalDate(literals[i]);
 
+            if (!Definition.IsMatch(code) && GetDate.IsMatch(code))
+            {
+                literals.Add("'" + SqlServerFunctions.Format(DateTime.Now) + "'");
+                code = GetDate.Replace(code, Mark + (literals.Count - 1).ToString(System.Globalization.CultureInfo.InvariantCulture) + Mark);
+            }
+            code = SysRoles.Replace(code, "__$1");
+            code = XmlSplitPath.Replace(code, m => "TSQL_INTPATH(" + m.Groups["col"].Value + ", " + m.Groups["split"].Value + ", " + m.Groups["join"].Value + ")");
             code = BinaryLiteral.Replace(code, m => "X'" + (m.Groups[1].Value.Length % 2 == 1 ? "0" : "") + m.Groups[1].Value + "'");
             code = GluedNumber.Replace(code, "$1 ");
             code = string.Join(";", code.Split(';').Select(st => InsertOutput.Replace(st, m => m.Groups[1].Value + " " + m.Groups[3].Value + " RETURNING " + Regex.Replace(m.Groups[2].Value, @"\binserted\.", "", Opt))));
@@ -123,6 +142,7 @@ namespace SqlServerStandIn
             code = MoveTop(code);
             code = RewriteForXmlPath(code);
             code = RewriteSelectAliases(code);
+            code = RewriteCrossApplyValues(code); // after the aliases: a bare s.name keeps its name
             code = RewriteDecimalDivision(code);
             code = string.Join(";", code.Split(';').Select(RewriteUpdateFrom)); // each statement of a batch
             code = string.Join(";", code.Split(';').Select(RewriteDeleteFrom));
@@ -583,6 +603,41 @@ namespace SqlServerStandIn
                 foreach (var c in columns)
                     code = Regex.Replace(code, @"\b" + Regex.Escape(alias.Groups[1].Value) + @"\.\[?" + Regex.Escape(c.Key) + @"\]?(?!\w)",
                                          "(SELECT " + head.Groups[1].Value + c.Value + " " + rest + ")", Opt);
+            }
+        }
+
+        private static readonly Regex CrossApplySelect = new Regex(@"\bCROSS\s+APPLY\s*\(\s*SELECT\b", Opt);
+
+        /// <summary>CROSS APPLY (SELECT name = expr [, …]) s — values without FROM, one row for each outer row (SQLite has no APPLY):
+        /// the clause is dropped and each s.name becomes (expr); a later apply that reads s takes the expression in.</summary>
+        private static string RewriteCrossApplyValues(string code)
+        {
+            int from = 0;
+            while (true)
+            {
+                var m = CrossApplySelect.Match(code, from);
+                if (!m.Success) return code;
+                int open = code.IndexOf('(', m.Index), close = open, depth = 0;
+                for (; close < code.Length; close++)
+                {
+                    if (code[close] == '(') depth++;
+                    else if (code[close] == ')' && --depth == 0) break;
+                }
+                var alias = Regex.Match(code.Substring(Math.Min(close + 1, code.Length)), @"^\s*(?:AS\s+)?\[?(\w+)\]?", Opt);
+                var list = code.Substring(m.Index + m.Length, close - m.Index - m.Length);
+                from = m.Index + m.Length;
+                if (!alias.Success || TopLevelWord(list + " ", 0, "FROM") >= 0) continue;
+                var columns = new List<KeyValuePair<string, string>>();
+                foreach (var item in SplitArgs(list + ")", 0, out _))
+                {
+                    var named = Regex.Match(item, @"^(.*?)\s+AS\s+\[?(\w+)\]?\s*$", Opt | RegexOptions.Singleline); // name = expr is "expr AS name" by now
+                    if (named.Success) columns.Add(new KeyValuePair<string, string>(named.Groups[2].Value, named.Groups[1].Value.Trim()));
+                }
+                code = code.Substring(0, m.Index) + code.Substring(close + 1 + alias.Length);
+                foreach (var c in columns)
+                    code = Regex.Replace(code, @"(?<![\w.@\]])\[?" + Regex.Escape(alias.Groups[1].Value) + @"\]?\.\[?" + Regex.Escape(c.Key) + @"\]?(?!\w)",
+                                         "(" + c.Value + ")", Opt);
+                from = m.Index;
             }
         }
 
