@@ -384,7 +384,10 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                         while (r.Read())
                             pos.Stueckliste.Add(new BelegStueckliste { Parent = pos, Handle = Get<int>(r, "BelPosStID"), BelegHandle = handle, PositionsHandle = pos.Handle,
                                 Artikelnummer = Get<string>(r, "Artikelnummer"), AuspraegungsHandle = Get<int>(r, "AuspraegungID"), MengeBasis = Get<decimal>(r, "MengeBasis"),
-                                MengeFaktor = Get<decimal>(r, "MengeFaktor") });
+                                MengeFaktor = Get<decimal>(r, "MengeFaktor"), Bezeichnung1 = Get(r, "Bezeichnung1", string.Empty), Bezeichnung2 = Get(r, "Bezeichnung2", string.Empty),
+                                MengeneinheitBasis = Get(r, "MengeBasiseinheit", string.Empty), MengeBasisNks = Get<short>(r, "MengeBasisNKS", 3), Einzelpreis = Get<decimal>(r, "Einzelpreis"),
+                                Gesamtpreis = Get<decimal>(r, "Gesamtpreis"), Preiseinheit = Get<int>(r, "Preiseinheit"), Referenz = Get<int>(r, "Referenz"), Sortierung = Get<int>(r, "Sortierung"),
+                                Stuecklistentyp = (Stuecklistentyp)Get<short>(r, "StuecklistenTyp") });
             // the batches of the positions (KHKVKBelegePositionenChargen / KHKEKBelegePositionenChargen), on the first stock place
             var chargenTable = Table.Replace("ELBELOR", "KHK") + "PositionenChargen";
             if (ObjectExists(chargenTable))
