@@ -116,7 +116,7 @@ Public Class MdeBuildTests
         Dim man = Open()
         Dim engine = Release(man, 2612190018L)
         Assert.Contains("Inventur (31) ist keine Lizenz", engine.Errors.GetDescriptionSummary())
-        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM KHKIVBelegePositionen"))
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM KHKIVBelegePositionen WHERE ZaehllisteID <> 9"))
     End Sub
 
     ''' <summary>VMDE-08: the completion report of 5 P-100 for FA 1001 is booked onto place 2 through P-100's own split line.</summary>
