@@ -38,7 +38,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Freigaben
             {
                 Mandant = man.Id, Versandeinheit = versandeinheit, BelegJahr = belegJahr, FreigabeStatusNeu = status,
                 Grund = grund, GrundBezeichnung = grundBezeichnung, Massnahme = massnahme, Kommentar = kommentar,
-                Benutzer = benutzer, StatusBenutzer = benutzer, StatusDatum = DateTime.Now
+                Benutzer = benutzer, StatusBenutzer = benutzer, StatusDatum = DateTime.Now, ReQueryNewStatus = false
             };
             bool commit = false;
             try
