@@ -72,6 +72,7 @@ CREATE TABLE abaStandorteArtikel (
     Artikelnummer varchar(255) NOT NULL,
     AuspraegungID int NOT NULL,
     PlatzID int NULL,
+    IstRetrogradBuchen smallint NULL,
     PRIMARY KEY (Mandant, Standort, Artikelnummer, AuspraegungID)
 )
 GO
