@@ -75,7 +75,7 @@ CREATE TABLE abaTmpZusatzkostenBelegZrdngPpsSitzungen (
 )
 GO
 CREATE TABLE abaTmpZusatzkostenBelegZrdngPps (
-    ID int NULL,
+    ID int IDENTITY(1,1) NOT NULL,
     ErfassungsID int NULL,
     Mandant smallint NULL,
     BelID int NULL,

@@ -1,0 +1,40 @@
+using System;
+using System.IO;
+using System.Linq;
+using Dapper;
+using RenlarexHost;
+using Renlarex.OfficeLine.Shared.Customizing;
+using Xunit;
+
+namespace Zusatzkosten.Tests
+{
+    public class BelegZuordnungPpsTests
+    {
+        private static int RunMacro(string db, params string[] args)
+        {
+            GarritixDefinitionManager.Clear();
+            var plugin = typeof(belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung.BelegZuordnungPpsInsertFaBelegeToErfassung).Assembly.Location;
+            return Program.Main(new[] { "--db", db, "--plugin", plugin, "macro" }.Concat(args).ToArray());
+        }
+
+        // ZK-07: production order 6001 is added to PPS session 5 (data/zk-pps-seed.sql); once it is finished, the session's
+        // update refreshes that row instead of adding a second one.
+        [Fact]
+        public void PpsSession_InsertThenUpdate_OneRow()
+        {
+            var db = Path.Combine(Path.GetTempPath(), "zk-pps-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(db, 1, HostSession.DefaultUser);
+            var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
+            HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql", "zk-pps-seed.sql" }.Select(f => Path.Combine(data, f)));
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsInsertFaBelegeToErfassung", "_FilterErfassungsID=5", "_FilterBelIDVon=6001", "_FilterBelIDBis=6001"));
+            using (var man = HostSession.Open(db))
+                man.MainDevice.RealConnection.Execute("UPDATE ELBELORPpsFaBelege SET IstBeendet = -1 WHERE BelID = 6001");
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsUpdateFaBelegeToErfassung", "_FilterErfassungsID=5"));
+            using (var man = HostSession.Open(db))
+            {
+                var rows = man.MainDevice.RealConnection.Query<(int, bool)>("SELECT BelID, FaIstBeendet FROM abaTmpZusatzkostenBelegZrdngPps WHERE ErfassungsID = 5").ToList();
+                Assert.Equal(new[] { (6001, true) }, rows);
+            }
+        }
+    }
+}
