@@ -60,15 +60,15 @@ namespace RenlarexHost
             try
             {
                 var assemblies = HostSession.LoadPlugins(plugins);
-                // --handler <Type>[=<ListId>+…]: only the handlers named are customized, each for the lists given (else for every
-                // list fired; the host assigns a handler to its list definitions; 018's GARRITIXSonder takes only its batch lists)
-                Customized = null;
+                // --handler <Type>[=<ListId>+…]: only the handlers named are customized, each for the lists given (else for the
+                // lists its Entry switches on), for the runner's events and those the engines fire (the host assigns a handler
+                // to its list definitions; 018's GARRITIXSonder takes only its batch lists)
                 if (handlers.Count > 0)
                 {
-                    Customized = GarritixDefinitionManager.RegisteredHandlers.Select(h => (Handler: h, Name: handlers.FirstOrDefault(n => n.Split('=')[0] == h.GetType().Name || n.Split('=')[0] == h.GetType().FullName)))
+                    var customized = GarritixDefinitionManager.RegisteredHandlers.Select(h => (Handler: h, Name: handlers.FirstOrDefault(n => n.Split('=')[0] == h.GetType().Name || n.Split('=')[0] == h.GetType().FullName)))
                         .Where(c => c.Name != null).Select(c => (c.Handler, c.Name.Contains("=") ? c.Name.Substring(c.Name.IndexOf('=') + 1).Split('+').Select(GarritixDefinitionManager.ParseListId).ToArray() : null)).ToList();
                     GarritixDefinitionManager.Clear();
-                    foreach (var c in Customized) GarritixDefinitionManager.Register(c.Handler);
+                    foreach (var c in customized) GarritixDefinitionManager.Register(c.Handler, c.Item2);
                 }
                 if (rest[0] == "list")
                 {
@@ -122,7 +122,7 @@ namespace RenlarexHost
                 foreach (var t in HostSession.Types(asm).Where(t => t.IsClass && !t.IsAbstract).OrderBy(t => t.FullName))
                 {
                     if (typeof(IGarritixCallback).IsAssignableFrom(t))
-                        Console.WriteLine("  GARRITIX handler   " + t.FullName + "  (registered with GarritixDefinitionManager; Entry gets every list id: garritix <ListId>)");
+                        Console.WriteLine("  GARRITIX handler   " + t.FullName + "  (registered with GarritixDefinitionManager; Entry gets the list ids it switches on: garritix <ListId>)");
                     else if (typeof(MacroProcessBase).IsAssignableFrom(t))
                         Console.WriteLine("  macro              " + MacroName(t) + "  (" + t.FullName + "; macro " + MacroName(t) + ")");
                     else if (typeof(AppLibraryExecuteBase).IsAssignableFrom(t))
@@ -150,9 +150,6 @@ namespace RenlarexHost
             catch (Exception) { return t.Name; }
         }
 
-        /// <summary>The handlers of --handler and the lists each is customized for (null: every list).</summary>
-        private static List<(IGarritixCallback Handler, GarritixDefinitionManager.GarritixListId[] Lists)> Customized;
-
         /// <summary>garritix Id[+Id…] name=value…: the events in turn; document events share one document object, as the
         /// host's events of one document do.</summary>
         private static int FireGarritix(Mandant man, List<string> args)
@@ -172,11 +169,6 @@ namespace RenlarexHost
                                    .Where(m => m != null).Select(m => (GarritixContextEngine)m.Invoke(null, new object[] { man, bag })).FirstOrDefault(c => c.ListId == id)
                             ?? new GarritixContextEngine(man, id);
                 foreach (var kv in Pairs(args.Skip(1))) ctx.Bag.StringValues[kv.Key] = kv.Value;
-                if (Customized != null)
-                {
-                    GarritixDefinitionManager.Clear();
-                    foreach (var c in Customized.Where(c => c.Lists == null || c.Lists.Contains(id))) GarritixDefinitionManager.Register(c.Handler);
-                }
                 var ok = man.ExecuteGARRITIX(id, ctx); // as the host fires it: the context gets the company and the list id
                 DocumentContexts.After(id, ctx, ok, beleg);
                 Console.WriteLine("GARRITIX " + id + ": " + (ok ? "true" : "false") + (ctx.Cancel ? " (cancel)" : ""));
@@ -553,7 +545,8 @@ namespace RenlarexHost
                 if (!b.Load(int.Parse(s.Substring(s.IndexOf(':') + 1), CultureInfo.InvariantCulture))) throw new ArgumentException("document " + s + " not found");
                 return b;
             }
-            var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0] : null;
+            var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0]
+                          : typeof(IList).IsAssignableFrom(t) && t.BaseType?.IsGenericType == true ? t.BaseType.GetGenericArguments()[0] : null;
             if (element != null)
             {
                 // a list: a,b,c (array, List<T>, HashSet<T>)
@@ -561,7 +554,10 @@ namespace RenlarexHost
                 var list = (IList)Activator.CreateInstance(typeof(List<>).MakeGenericType(element));
                 foreach (var item in items) list.Add(Convert(item, element));
                 if (t.IsArray) { var a = Array.CreateInstance(element, list.Count); list.CopyTo(a, 0); return a; }
-                return t.IsAssignableFrom(list.GetType()) ? list : Activator.CreateInstance(t, list);
+                if (t.IsAssignableFrom(list.GetType())) return list;
+                // a collection class of its own (LagerPositionCollection : List<LagerPosition>): {…},{…}
+                if (!t.IsGenericType && typeof(IList).IsAssignableFrom(t)) { var c = (IList)Activator.CreateInstance(t); foreach (var item in list) c.Add(item); return c; }
+                return Activator.CreateInstance(t, list);
             }
             if ((s.Length == 0 || s == "null") && (!t.IsValueType || Nullable.GetUnderlyingType(t) != null)) return null;
             if (t.IsEnum) return Enum.Parse(t, s, true);
