@@ -28,7 +28,7 @@ namespace RenlarexHost
                 var faId = int.Parse(faBelId, CultureInfo.InvariantCulture);
                 if (Order.Man != man || Order.Id != faId) Order = (man, faId, new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man));
                 var fa = Order.Fa;
-                if (fa.BelegHandle != faId && !fa.Load(faId)) throw new ArgumentException("production order " + faBelId + " not found");
+                if (fa.BelegHandle != faId && !fa.Load(faId, true)) throw new ArgumentException("production order " + faBelId + " not found");
                 // the web entry's order proxy (061, lists 384/388/390): ServiceCall=<name>, Container.<field>=<value>
                 var faContainer = new DataContainer();
                 foreach (var kv in args.Where(a => a.Key.StartsWith("Container.", StringComparison.OrdinalIgnoreCase))) faContainer.Fill(kv.Key.Substring(10), kv.Value);

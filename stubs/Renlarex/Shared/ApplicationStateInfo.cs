@@ -89,9 +89,11 @@ namespace Renlarex.OfficeLine.Shared
         }
 
         public ApplicationStateInfoItem AppendError(int number, string description) => Append(number, description, null, ApplicationStateSeverity.Error);
+        /// <summary>The text is the detail of the error (188 Sammelrueckmeldung, 171); a description with {0} takes it as its
+        /// argument (021's open sub-orders, 060's RFID reason).</summary>
         public ApplicationStateInfoItem AppendError(int number, string description, string detail)
         {
-            var item = Append(number, description, null, ApplicationStateSeverity.Error);
+            var item = Append(number, description != null && description.Contains("{0}") ? string.Format(description, detail) : description, null, ApplicationStateSeverity.Error);
             item.Detail = detail;
             return item;
         }
