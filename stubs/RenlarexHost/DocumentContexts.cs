@@ -119,10 +119,12 @@ namespace RenlarexHost
                         default: return new Renlarex.OfficeLine.Wawi.LagerbewegungProxyEngine.GarritixContextLagerbuchungAssistentProxyContainerToSeriennummer(man, sn, lc);
                     }
             }
-            // a production feedback saved, updated or deleted (181: Rueckmeldungen_*, 034: PPS_RUECKMELDUNG_*): a new feedback of
-            // 188's engine (given as a plug-in) filled from Rm.<property>=<value>, handed in the engine's parameter bag
-            // ("Rueckmeldung"); the events of one run share the feedback and its bag, as the engine fires one feedback's events
-            if (id.ToString().StartsWith("Rueckmeldungen_", StringComparison.Ordinal) || id == L.PPS_RUECKMELDUNG_UPDATE || id == L.PPS_RUECKMELDUNG_LOESCHEN)
+            // a production feedback saved, updated or deleted (181: Rueckmeldungen_*, 034: PPS_RUECKMELDUNG_*, 042: the lists it
+            // takes by number, 146, 99 and 101, with Rm.<property>=…): a new feedback of 188's engine (given as a plug-in) filled
+            // from Rm.<property>=<value>, handed in the engine's parameter bag ("Rueckmeldung"); the events of one run share the
+            // feedback and its bag, as the engine fires one feedback's events
+            if (id.ToString().StartsWith("Rueckmeldungen_", StringComparison.Ordinal) || id == L.PPS_RUECKMELDUNG_UPDATE || id == L.PPS_RUECKMELDUNG_LOESCHEN
+                || args.Keys.Any(k => k.StartsWith("Rm.", StringComparison.Ordinal)))
             {
                 var rmType = AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetType("Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung", false)).FirstOrDefault(t => t != null)
                              ?? throw new ArgumentException("the feedback events need 188's engine as a plug-in");
