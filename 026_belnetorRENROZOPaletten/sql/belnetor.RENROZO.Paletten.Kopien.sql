@@ -221,6 +221,8 @@ CREATE TABLE abaIVPaletten (
     LfdNummerInAbfBeleg int NULL,
     Packfach varchar(255) NULL,
     FreigabeStatus int NULL,
+    USER_NichtArchivieren smallint NULL,
+    USER_qspruefen smallint NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, ZaehllisteID, Position, Versandeinheit, Belegjahr)
 )
@@ -333,6 +335,8 @@ CREATE TABLE abaIVPalettenHistorie (
     LfdNummerInAbfBeleg int NULL,
     Packfach varchar(255) NULL,
     FreigabeStatus int NULL,
+    USER_NichtArchivieren smallint NULL,
+    USER_qspruefen smallint NULL,
     [Timestamp] varbinary(8) NULL
 )
 GO

@@ -28,7 +28,8 @@ CREATE TABLE abaPalEtiApplikatorPaletten (
     Lagentrenner varchar(255) NULL,
     MengeVerbrauchereinheiten decimal(21,8) NULL,
     AnzahlIEKartonProLage int NULL,
-    AnzahlLagen int NULL
+    AnzahlLagen int NULL,
+    USER_IgnoreVerarbeiten smallint NULL
 )
 GO
 CREATE TABLE abaPalEtiApplikatorPalChargen (

@@ -378,6 +378,7 @@ CREATE TABLE abaEKPaletten (
     LfdNummerInAbfBeleg int NULL,
     Packfach varchar(255) NULL,
     FreigabeStatus int NULL,
+    USER_IstVersendet smallint NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, BelID, BelPosID, BelPosStID, Versandeinheit, Belegjahr)
 )

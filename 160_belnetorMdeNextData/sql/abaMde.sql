@@ -203,6 +203,8 @@ CREATE TABLE abaLadungstraeger (
     Aktiv smallint NULL,
     Typ smallint NOT NULL,
     IstMDE smallint NULL,
+    Volumen decimal(21,8) NULL,
+    Raumgewicht decimal(21,8) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, Ladungstraeger, Typ)
 )
@@ -682,6 +684,8 @@ CREATE TABLE abaMdeBelegePositionen (
     ScanValue varchar(255) NULL,
     MdeWarnungen varchar(max) NULL,
     Ladungstraeger varchar(255) NULL,
+    USER_ColliAnzahl int NULL,
+    USER_KommissionierPrio int NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID)
 )
@@ -1208,6 +1212,8 @@ CREATE TABLE abaPalettenLadungstraeger (
     Anzahl int NULL,
     AnzahlFaktor int NULL,
     Berechnungsart smallint NULL,
+    Volumen decimal(21,8) NULL,
+    Raumgewicht decimal(21,8) NULL,
     [Timestamp] rowversion,
     PRIMARY KEY (Mandant, Versandeinheit, BelegJahr, Typ, Ladungstraeger)
 )

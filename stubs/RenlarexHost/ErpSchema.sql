@@ -233,6 +233,121 @@ CREATE TABLE ELBELORArtikel (
     USER_EANUnterVP varchar(255) NULL,
     USER_IstPackstueck smallint NULL,
     USER_IstPalettenArtikel smallint NULL,
+    USER_ChargennummerRegel int NULL,
+    USER_IstExterneChargeNotwendig smallint NULL,
+    USER_IstChargeOhneMHD smallint NULL,
+    USER_MHDManuelleEingabe smallint NULL,
+    USER_MHDME varchar(255) NULL,
+    USER_MHD int NULL,
+    USER_MHDVorlage datetime NULL,
+    USER_ChargennummerManuelleEingabe int NULL,
+    USER_SeriennummerRegel int NULL,
+    USER_SeriennummerManuelleEingabe smallint NULL,
+    USER_SeriennummerMHDManuelleEingabe smallint NULL,
+    USER_MengeArtColli smallint NULL,
+    USER_ChargenProbeJePalette int NULL,
+    USER_ChargenProbeJePaletteWdhTyp int NULL,
+    USER_ChargenwechselJeFertigungsauftrag int NULL,
+    USER_ChargenwechselNachDatumswechsel int NULL,
+    USER_ChargenwechselNachMenge int NULL,
+    USER_ChargenwechselNachMengeDiff int NULL,
+    USER_ChargenwechselNachSchicht int NULL,
+    USER_ChargenwechselNachZeit int NULL,
+    USER_ChargenwechselNachZeitME varchar(255) NULL,
+    USER_ChargenwechselWEFortsetzen int NULL,
+    USER_PalettenetikettMitChargendialog int NULL,
+    USER_ProbenetikettAnzahl int NULL,
+    USER_ProbenetikettBericht varchar(255) NULL,
+    USER_ProbenetikettDrucker varchar(255) NULL,
+    USER_DruckAnalysezertifikat int NULL,
+    USER_FAChargeOhneMHDWechsel smallint NULL,
+    USER_HandelseinheitME varchar(255) NULL,
+    USER_IstScannerMHDAutovergabe int NULL,
+    USER_MehrproduktionZulaessig int NULL,
+    USER_MitChargenAnalysenEK int NULL,
+    USER_MitChargenAnalysenVK int NULL,
+    USER_MitQSPruefung smallint NULL,
+    USER_PAO int NULL,
+    USER_PAOHinweis varchar(255) NULL,
+    USER_PAOME varchar(255) NULL,
+    USER_PalAssiAufteilungMengeManuell int NULL,
+    USER_PickPlatzID int NULL,
+    USER_PreisHandelseinheit1 decimal(21,8) NULL,
+    USER_QSPruefungSperrgrund varchar(255) NULL,
+    USER_VerweildauerEndverbraucher int NULL,
+    USER_VerweildauerHersteller int NULL,
+    USER_VerweildauerModus int NULL,
+    USER_VerweildauerVerkaufsstelle int NULL,
+    USER_VerweildauerZentrallager int NULL,
+    USER_RetrogradBuchen smallint NULL,
+    USER_ChargeXMLImport smallint NULL,
+    USER_ChargeXMLExport smallint NULL,
+    USER_XMLProductClass varchar(255) NULL,
+    USER_XMLCorporateGroup varchar(255) NULL,
+    USER_XMLProductSort varchar(255) NULL,
+    USER_XMLPictureKey varchar(255) NULL,
+    USER_XMLVideoKey varchar(255) NULL,
+    USER_XMLMultiPictureKeys varchar(255) NULL,
+    USER_XMLTierart varchar(255) NULL,
+    USER_XMLTeilstueck varchar(255) NULL,
+    USER_XMLTeilstueckTierart varchar(255) NULL,
+    USER_XMLTeilstueckBezeichnung varchar(255) NULL,
+    USER_PalettenetikettName varchar(255) NULL,
+    USER_PalettenetikettDrucker varchar(255) NULL,
+    USER_PalettenetikettAnzahl int NULL,
+    USER_PalettenetikettName2 varchar(255) NULL,
+    USER_PalettenetikettDrucker2 varchar(255) NULL,
+    USER_PalettenetikettAnzahl2 int NULL,
+    USER_PalettenetikettNameVk varchar(255) NULL,
+    USER_PalettenetikettDruckerVk varchar(255) NULL,
+    USER_PalettenetikettAnzahlVk int NULL,
+    USER_VaterpalettenEtikettBericht varchar(255) NULL,
+    USER_VaterpalettenEtikettDrucker varchar(255) NULL,
+    USER_VaterpalettenEtikettAnzahl int NULL,
+    USER_VaterpalettenEtikettLadungstraeger varchar(255) NULL,
+    USER_NVENummernkreis varchar(255) NULL,
+    USER_VPVKUmrechnung decimal(21,8) NULL,
+    USER_UmrechnungPaletteVerbraucherVP decimal(21,8) NULL,
+    USER_CUinVKME decimal(21,8) NULL,
+    USER_UmrechnungHandelseinheit decimal(21,8) NULL,
+    USER_UmrechnungVerbrauchereinheit float NULL,
+    USER_MengeartHandelseinheit smallint NULL,
+    USER_MengeartVerbrauchereinheit smallint NULL,
+    USER_VerbraucherEinheitME varchar(255) NULL,
+    USER_PaletteMengeIstAenderbar smallint NULL,
+    USER_StckLage smallint NULL,
+    USER_Lagen smallint NULL,
+    USER_LageHoehe decimal(21,8) NULL,
+    USER_ChargeSofortFreigeben smallint NULL,
+    USER_ChargenSonderregel varchar(255) NULL,
+    USER_ChargennummerPraefix varchar(255) NULL,
+    USER_ChargennummerSuffix varchar(255) NULL,
+    USER_MHDSonderregel varchar(255) NULL,
+    USER_MHDaufTagImMonat smallint NULL,
+    USER_MHDaufWochentag smallint NULL,
+    USER_MHDmax int NULL,
+    USER_PpsMaLagerplatzSetzen smallint NULL,
+    USER_Nachlieferung smallint NULL,
+    USER_AnnahmeschlussWochentag smallint NULL,
+    USER_OCDate datetime NULL,
+    USER_PpsTerminierungPufferzeitVor smallint NULL,
+    USER_PpsTerminierungPufferzeitNach smallint NULL,
+    USER_PpsWiederbeschaffungszeit smallint NULL,
+    USER_PpsWiederbeschaffungszeitProMenge decimal(21,8) NULL,
+    USER_PpsTerminierungsAnsatzWiederbeschaffungszeit smallint NULL,
+    USER_SeriennummerSonderregel varchar(255) NULL,
+    USER_SeriennummerPraefix varchar(255) NULL,
+    USER_SeriennummerSuffix varchar(255) NULL,
+    USER_SeriennummerSofortFreigeben smallint NULL,
+    USER_IstSeriennummerOhneMHD smallint NULL,
+    USER_SeriennummerMHDVorlage datetime NULL,
+    USER_SeriennummerMHDME varchar(255) NULL,
+    USER_SeriennummerMHD int NULL,
+    USER_SeriennummerMHDMax int NULL,
+    USER_SeriennummerMHDaufWochentag smallint NULL,
+    USER_SeriennummerMHDaufTagImMonat smallint NULL,
+    USER_SeriennummerMHDSonderregel varchar(255) NULL,
+    USER_MitReservierungVK smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Artikelnummer)
 )
@@ -287,6 +402,16 @@ CREATE TABLE ELBELORArtikelVarianten (
     WSTerminVerkaufBis datetime NULL,
     WSMindestbestellmenge decimal(19,6) NULL,
     WSStaffelung decimal(19,6) NULL,
+    USER_GewichtBasisNetto decimal(21,8) NULL,
+    USER_GewichtBasisBrutto decimal(21,8) NULL,
+    USER_GewichtLMENetto decimal(21,8) NULL,
+    USER_GewichtLMEBrutto decimal(21,8) NULL,
+    USER_GewichtVKNetto decimal(21,8) NULL,
+    USER_GewichtVKBrutto decimal(21,8) NULL,
+    USER_GewichtVPNetto decimal(21,8) NULL,
+    USER_GewichtVPBrutto decimal(21,8) NULL,
+    USER_MengeVerfuegbarHeute decimal(21,8) NULL,
+    USER_VerschiebungLieferterminDone datetime NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID)
 )
@@ -321,6 +446,57 @@ CREATE TABLE ELBELORChargen (
     abaFreigabeStatus smallint NULL,
     USER_ChargeExtern varchar(255) NULL,
     USER_ErstelltDatum datetime NULL,
+    USER_Kostenstelle varchar(255) NULL,
+    USER_Kostentraeger varchar(255) NULL,
+    USER_EK decimal(19,6) NULL,
+    USER_KostenArbeitsplatz decimal(19,6) NULL,
+    USER_KostenArbeitsplatzGesamt decimal(19,6) NULL,
+    USER_KostenArbeitsplatzLohn decimal(19,6) NULL,
+    USER_KostenArbeitsplatzLohnGesamt decimal(19,6) NULL,
+    USER_KostenMaterial decimal(19,6) NULL,
+    USER_KostenMaterialGesamt decimal(19,6) NULL,
+    USER_KostenKosten decimal(19,6) NULL,
+    USER_KostenKostenGesamt decimal(19,6) NULL,
+    USER_KostenFremdfertigung decimal(19,6) NULL,
+    USER_KostenFremdfertigungGesamt decimal(19,6) NULL,
+    USER_KostenStillStand decimal(19,6) NULL,
+    USER_KostenStillStandGesamt decimal(19,6) NULL,
+    USER_KostenStillStandLohn decimal(19,6) NULL,
+    USER_KostenStillStandLohnGesamt decimal(19,6) NULL,
+    USER_KostenVerschnitt decimal(19,6) NULL,
+    USER_KostenVerschnittGesamt decimal(19,6) NULL,
+    USER_KostenWerkzeug decimal(19,6) NULL,
+    USER_KostenWerkzeugGesamt decimal(19,6) NULL,
+    USER_KostenGesamt decimal(19,6) NULL,
+    USER_Fertigungsmenge decimal(19,6) NULL,
+    USER_ArbeitsplatzAnzahlStunden decimal(19,6) NULL,
+    USER_ArbeitsplatzAnzahlStundenGesamt decimal(19,6) NULL,
+    USER_StillstandAnzahlStunden decimal(19,6) NULL,
+    USER_StillstandAnzahlStundenGesamt decimal(19,6) NULL,
+    USER_PreisLager decimal(19,6) NULL,
+    USER_PreisVK decimal(19,6) NULL,
+    USER_PreisEK decimal(19,6) NULL,
+    USER_PreisDifferenz decimal(19,6) NULL,
+    USER_Zusatzkosten decimal(19,6) NULL,
+    USER_ZusatzkostenGesamt decimal(19,6) NULL,
+    USER_KostenManuell decimal(19,6) NULL,
+    USER_KostenManuellGesamt decimal(19,6) NULL,
+    USER_IstKostenGeaendert smallint NULL,
+    USER_IstKostenManuell smallint NULL,
+    USER_FaBelID int NULL,
+    USER_IstFreigegeben smallint NULL,
+    USER_MaschinenNr varchar(255) NULL,
+    USER_SchichtID int NULL,
+    USER_ChargeExternBemerkung varchar(255) NULL,
+    USER_Freigabedatum datetime NULL,
+    USER_FreigegebenVon varchar(255) NULL,
+    USER_IstInaktiv smallint NULL,
+    USER_Probenpalette varchar(255) NULL,
+    USER_Schichtnummer int NULL,
+    USER_Sperrgrund smallint NULL,
+    USER_AuslieferterminHersteller datetime NULL,
+    USER_AuslieferterminVerkaufsstelle datetime NULL,
+    USER_AuslieferterminZentrallager datetime NULL,
     PRIMARY KEY (Mandant, Artikel, AuspraegungId, Charge)
 )
 GO
@@ -377,6 +553,17 @@ CREATE TABLE ELBELORLagerorte (
     Memo varchar(255) NULL,
     Aktiv smallint NULL,
     USER_Standort varchar(255) NULL,
+    USER_MdeKomBereich varchar(255) NULL,
+    USER_MdeKomPrio int NULL,
+    USER_IstProduktionslager smallint NULL,
+    USER_ExportMitChargen smallint NULL,
+    USER_ExportDateiname varchar(255) NULL,
+    USER_ExportEMailEmpfaenger varchar(255) NULL,
+    USER_ExportMengeMitNks smallint NULL,
+    USER_VerfuegbarkeitTransportzeit int NULL,
+    USER_BeruecksichtigungInVerfuegbarkeit smallint NULL,
+    USER_HistLagerbestaendeSpeichern smallint NULL,
+    USER_LagerModus smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Lagerkennung)
 )
@@ -476,7 +663,11 @@ CREATE TABLE ELBELORPpsRueckmeldungen (
     BelID int NULL,
     BelPosID int NULL,
     Typ smallint NULL,
-    Menge decimal(19,6) NULL
+    Menge decimal(19,6) NULL,
+    USER_PauseStart datetime NULL,
+    USER_PauseEnde datetime NULL,
+    USER_Leistungsgrad decimal(19,6) NULL,
+    USER_Arbeitsgang varchar(255) NULL
 )
 GO
 CREATE TABLE ELBELORVKVorgaenge (
@@ -531,6 +722,16 @@ CREATE TABLE ELBELORVKBelege (
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
     FibuTan int NULL,
+    USER_OCDate datetime NULL,
+    USER_Fixtermin datetime NULL,
+    USER_Bruttogewicht decimal(21,8) NULL,
+    USER_Nettogewicht decimal(21,8) NULL,
+    USER_AnzahlVersandeinheiten int NULL,
+    USER_AnzahlVersandeinheitenDezimal decimal(21,8) NULL,
+    USER_LadungstraegerJobID int NULL,
+    USER_MdeKommissionierStatus smallint NULL,
+    USER_Packfach varchar(255) NULL,
+    USER_GelangenRueckerhalt smallint NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO
@@ -539,6 +740,17 @@ CREATE TABLE ELBELORVKBelegePositionen (
     BelID int NULL,
     BelPosID int NOT NULL,
     VorPosID int NULL,
+    USER_Fixtermin datetime NULL,
+    USER_Fertigungvariante varchar(20) NULL,
+    USER_OCDate datetime NULL,
+    USER_Bruttogewicht decimal(21,8) NULL,
+    USER_Nettogewicht decimal(21,8) NULL,
+    USER_AnzahlVersandeinheiten int NULL,
+    USER_AnzahlVersandeinheitenDezimal decimal(21,8) NULL,
+    USER_PalettenLadungstraeger varchar(255) NULL,
+    USER_ZusatzKostenGesamtEW decimal(19,6) NULL,
+    USER_GesamtpreisInternEwFibu decimal(19,6) NULL,
+    USER_PalettenLadungstraegerLange varchar(255) NULL,
     PRIMARY KEY (Mandant, BelPosID)
 )
 GO
@@ -546,6 +758,41 @@ CREATE TABLE ELBELORVKBelegarten (
     Kennzeichen varchar(255) NOT NULL,
     GGBestellt smallint NULL,
     GGBestelltWirkung smallint NULL,
+    USER_ChargenpreisModus smallint NULL,
+    USER_ChargenpreisBasisBelegart varchar(255) NULL,
+    USER_MitEtikettierung smallint NULL,
+    USER_MitEtikettierungRFID smallint NULL,
+    USER_MitPostetikett smallint NULL,
+    USER_IstKonditionenSortieren smallint NULL,
+    USER_IstKonditionenDrucken smallint NULL,
+    USER_MdeBelegFreigabeMengeModus smallint NULL,
+    USER_MitLadungstraegerAuto smallint NULL,
+    USER_PalettenExport smallint NULL,
+    USER_TransporteinheitenExport smallint NULL,
+    USER_PalettenEinlagerungsBelegarten varchar(255) NULL,
+    USER_PruefeVerfuegbarkeitBelegBeforeSave smallint NULL,
+    USER_PruefeVerfuegbarkeitBelegTransform smallint NULL,
+    USER_PruefeVerfuegbarkeitPosEingabe smallint NULL,
+    USER_PruefeAuslieferungAb smallint NULL,
+    USER_VerfuegbarkeitAnzeigeFixtermin smallint NULL,
+    USER_VerfuegbarkeitHinweistext smallint NULL,
+    USER_VerfuegbarkeitVorbestellt smallint NULL,
+    USER_MitPaletten smallint NULL,
+    USER_MitKalkulationGewichte smallint NULL,
+    USER_MitLadungstraeger smallint NULL,
+    USER_ExportModus smallint NULL,
+    USER_MitQSPruefProtokoll smallint NULL,
+    USER_MitVersandeinheitenErfassung smallint NULL,
+    USER_MitVersandeinheiten smallint NULL,
+    USER_UebernahmeLieferterminAusVorbeleg smallint NULL,
+    USER_UebernahmeWkzAusVorbeleg smallint NULL,
+    USER_UebernahmeZuschlagVorbeleg smallint NULL,
+    USER_ArtikelschnellerfassungQuelle smallint NULL,
+    USER_ArtikelschnellerfassungZiel smallint NULL,
+    USER_ZusatzkostenModus smallint NULL,
+    USER_ZusatzkostenRueckstellungenModus smallint NULL,
+    USER_ZusatzkostenWirkung smallint NULL,
+    USER_UebernahmeZusatzkostenVorbeleg smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
 )
@@ -608,6 +855,8 @@ CREATE TABLE ELBELOREKBelege (
     A0AdressNr int NULL,
     Referenzzeichen varchar(255) NULL,
     Referenznummer varchar(255) NULL,
+    USER_CharAnaLiefBewertungIgnore smallint NULL,
+    USER_MdeKommissionierStatus smallint NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO
@@ -618,6 +867,14 @@ CREATE TABLE ELBELOREKBelegePositionen (
     VorPosID int NULL,
     Chargenpflicht smallint NULL,
     Bezeichnung2 varchar(255) NULL,
+    USER_UrsprungsID int NULL,
+    USER_ZubehoerKennung smallint NULL,
+    USER_ZubehoerID int NULL,
+    USER_ZubehoerText varchar(255) NULL,
+    USER_ZubehoerTextHTML varchar(255) NULL,
+    USER_ZubehoerTextRTF varchar(255) NULL,
+    USER_ZusatzKostenGesamtEW decimal(19,6) NULL,
+    USER_GesamtpreisInternEwFibu decimal(19,6) NULL,
     PRIMARY KEY (Mandant, BelPosID)
 )
 GO
@@ -625,6 +882,19 @@ CREATE TABLE ELBELOREKBelegarten (
     Kennzeichen varchar(255) NOT NULL,
     GGBestellt smallint NULL,
     GGBestelltWirkung smallint NULL,
+    USER_MitEtikettierung smallint NULL,
+    USER_MitEtikettierungRFID smallint NULL,
+    USER_MitPostetikett smallint NULL,
+    USER_MitPaletten smallint NULL,
+    USER_MitChargenAnalysenKto smallint NULL,
+    USER_AutoZubehoer smallint NULL,
+    USER_ArtikelschnellerfassungQuelle smallint NULL,
+    USER_ArtikelschnellerfassungZiel smallint NULL,
+    USER_ZusatzkostenModus smallint NULL,
+    USER_ZusatzkostenRueckstellungenModus smallint NULL,
+    USER_ZusatzkostenWirkung smallint NULL,
+    USER_UebernahmeZusatzkostenVorbeleg smallint NULL,
+    USER_abaMdeIstVersandVK smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
 )
@@ -695,6 +965,7 @@ CREATE TABLE ELBELORAdressen (
     LieferLand varchar(255) NULL,
     Mobilfunk varchar(255) NULL,
     Ansprache varchar(255) NULL,
+    USER_EmpfaengerExtern varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Adresse, Mandant)
 )
@@ -735,6 +1006,23 @@ CREATE TABLE ELBELORKontokorrent (
     Rabattliste int NULL,
     Aktiv smallint NULL,
     USER_MdeMemo varchar(max) NULL,
+    USER_MitPostetikett smallint NULL,
+    USER_SupplierCode varchar(255) NULL,
+    USER_SpracheRessListe varchar(10) NULL,
+    USER_AnlieferungTage smallint NULL,
+    USER_Nachlieferung smallint NULL,
+    USER_MitVerfuegbarkeitAnzeigeFixtermin smallint NULL,
+    USER_Teilmengenlieferung smallint NULL,
+    USER_LieferungChargenrein smallint NULL,
+    USER_CharAnaLiefBewertung varchar(1) NULL,
+    USER_CharAnaLiefBewertungAbDatum datetime NULL,
+    USER_DruckAnalysezertifikat smallint NULL,
+    USER_CheckFreigabeStatusChFuerStatusOP smallint NULL,
+    USER_MitReservierung smallint NULL,
+    USER_UebernahmeZuschlagVorbeleg smallint NULL,
+    USER_Crossdocking varchar(255) NULL,
+    USER_LieferantenNR varchar(255) NULL,
+    USER_Verbandskonto varchar(255) NULL,
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
     Kreditlimit decimal(21,8) NULL,
@@ -791,6 +1079,10 @@ CREATE TABLE ELBELORPpsArbeitsplaetze (
     Matchcode varchar(255) NULL,
     Aktiv smallint NULL,
     Zusatzkosten decimal(21,8) NULL,
+    USER_Verpackungslinie varchar(255) NULL,
+    USER_IstAnzeigeGrobplanZulaessig smallint NULL,
+    USER_Kapazitaet decimal(21,8) NULL,
+    USER_DruckerVEEtikettierung varchar(255) NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Arbeitsplatznummer, Mandant)
 )
@@ -860,6 +1152,22 @@ CREATE TABLE ELBELORPpsFaBelege (
     GeaendertAm datetime NULL,
     ArchiviertVon varchar(255) NULL,
     ArchiviertAm datetime NULL,
+    USER_ChargePalVorlage varchar(255) NULL,
+    USER_IstMengeGesamtFM decimal(21,8) NULL,
+    USER_Sperrstatus smallint NULL,
+    USER_FertigungsmengeAlt decimal(21,8) NULL,
+    USER_SollendterminInklPuffer datetime NULL,
+    USER_SollstartterminInklPuffer datetime NULL,
+    USER_Reihenfolge int NULL,
+    USER_FALetztesMHD datetime NULL,
+    USER_StatusVEEtikettierung smallint NULL,
+    USER_ArbeitsplatzVEEtikettierung varchar(255) NULL,
+    USER_DruckerVEEtikettierung varchar(255) NULL,
+    USER_MengeHandelseinheitVEEtikettierung decimal(21,8) NULL,
+    USER_Disponent varchar(255) NULL,
+    USER_MDEAutoAnalgeDatum datetime NULL,
+    USER_MDEAutoAnlageCharge varchar(255) NULL,
+    USER_MDEAutoAnlageVerfallsdatum datetime NULL,
     PRIMARY KEY (BelID, Mandant)
 )
 GO
@@ -1030,6 +1338,15 @@ CREATE TABLE ELBELORPpsFaBelegePositionen (
     KapazAnzahlMax smallint NULL,
     MindestmengeAG decimal(21,8) NULL,
     Aktiv smallint NULL,
+    USER_IstPackstueck smallint NULL,
+    USER_IstPackstueckMdeFreigabe smallint NULL,
+    USER_RetrogradSollMengeAlt decimal(21,8) NULL,
+    USER_RetrogradFertMengeAlt decimal(21,8) NULL,
+    USER_RetrogradMengeAlt decimal(21,8) NULL,
+    USER_MitUnterAuftragZusammenfassen smallint NULL,
+    USER_DruckerVEEtikettierung varchar(255) NULL,
+    USER_UebernahmeChargeInFertigartikel smallint NULL,
+    USER_UebernahmeSeriennummerInFertigartikel smallint NULL,
     PRIMARY KEY (BelPosID, BelID, Mandant)
 )
 GO
@@ -1643,6 +1960,7 @@ CREATE TABLE ELBELORLagerbewegungsarten (
     Bewegungsart varchar(20) NOT NULL,
     Bezeichnung varchar(255) NULL,
     Bestandswirkung smallint NULL,
+    USER_MitEtikettierungRFID smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Bewegungsart)
 )
@@ -1767,7 +2085,8 @@ CREATE TABLE KHKIVBelegePositionenChargen (
     BestandsID int NOT NULL,
     IVBestandsID int NOT NULL,
     Gezaehlt decimal(19,6) NULL,
-    Lagerbestand decimal(19,6) NULL
+    Lagerbestand decimal(19,6) NULL,
+    USER_Chargenpreis decimal(19,6) NULL
 )
 GO
 CREATE TABLE KHKIVBelegePosChargenHistorie (
@@ -1778,7 +2097,8 @@ CREATE TABLE KHKIVBelegePosChargenHistorie (
     BestandsID int NOT NULL,
     IVBestandsID int NOT NULL,
     Gezaehlt decimal(19,6) NULL,
-    Lagerbestand decimal(19,6) NULL
+    Lagerbestand decimal(19,6) NULL,
+    USER_Chargenpreis decimal(19,6) NULL
 )
 GO
 CREATE TABLE KHKIVBelegePositionenSerienNr (
@@ -1904,6 +2224,20 @@ CREATE TABLE tblPrintMain (
     InfodruckID int NULL,
     InfodruckDatum datetime NULL,
     PRIMARY KEY (ConnID, ID)
+)
+GO
+-- The print database's article and batch rows of a print line (140's batch print add-in reads and updates them).
+CREATE TABLE tblPrintPositionArtikel (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    Artikelnummer varchar(255) NULL
+)
+GO
+CREATE TABLE tblPrintCharge (
+    ConnID int NOT NULL,
+    ID int NOT NULL,
+    Charge varchar(255) NULL,
+    Verfallsdatum datetime NULL
 )
 GO
 ALTER TABLE ELBELORVKBelege ADD Status smallint NULL
@@ -2269,6 +2603,7 @@ CREATE TABLE ELBELORBuchungserfassung (
     Betrag decimal(21,8) NULL,
     BetragEW decimal(21,8) NULL,
     Attribut int NULL,
+    USER_ZusatzkostenErfassungID int NULL,
     PRIMARY KEY (Mandant, Tan)
 )
 GO
@@ -2277,7 +2612,7 @@ CREATE VIEW ELBELORBuchungsjournal AS SELECT * FROM ELBELORBuchungserfassung
 GO
 -- 108 (accruals): the booking entry's second table, whose user field the reversal stamps like the booking's
 CREATE TABLE ELBELORBuchungserfassungBG (
-    Mandant smallint NOT NULL, Tan int NOT NULL, PRIMARY KEY (Mandant, Tan))
+    Mandant smallint NOT NULL, Tan int NOT NULL, USER_ZusatzkostenErfassungID int NULL, PRIMARY KEY (Mandant, Tan))
 GO
 CREATE TABLE ELBELORKostenbuchungen (
     Mandant smallint NOT NULL,
@@ -2400,6 +2735,10 @@ CREATE TABLE ELBELORRahmenvertrag (
     ZeichenKunde varchar(255) NULL,
     Eingangsfortschrittszahl decimal(19,6) NULL,
     BelIdAbrufAlt int NULL,
+    USER_Standort varchar(255) NULL,
+    USER_Zk1Kostenart varchar(20) NULL,
+    USER_Zk1Betrag decimal(19,6) NULL,
+    USER_Zk1Prozentsatz decimal(19,6) NULL,
     PRIMARY KEY (Mandant, Id)
 )
 GO
@@ -2754,6 +3093,8 @@ CREATE TABLE ELBELORArtikelKunden (
     Artikelnummer varchar(255) NOT NULL,
     AuspraegungID int NOT NULL,
     Einzelpreis decimal(21,8) NULL,
+    USER_XMLContractNumber varchar(255) NULL,
+    USER_RessourcenVariante varchar(20) NULL,
     PRIMARY KEY (Mandant, Kunde, Artikelnummer, AuspraegungID)
 )
 GO
@@ -2779,6 +3120,7 @@ CREATE TABLE ELBELORAnsprechpartner (
     Briefanrede varchar(255) NULL,
     EMail varchar(255) NULL,
     Ansprechpartner varchar(255) NULL,
+    USER_PalettenExportDateiname varchar(255) NULL,
     PRIMARY KEY (Mandant, Nummer)
 )
 GO

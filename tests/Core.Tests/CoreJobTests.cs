@@ -171,7 +171,7 @@ namespace Core.Tests
             using (var man = CoreDatabase.Open())
             {
                 var conn = man.MainDevice.RealConnection();
-                conn.Execute("alter table ELBELORChargen add USER_IstFreigegeben smallint; insert into USysClassFields (Class, Field, Type) values ('Charge', 'USER_IstFreigegeben', 4)");
+                conn.Execute("insert into USysClassFields (Class, Field, Type) values ('Charge', 'USER_IstFreigegeben', 4)");
                 var charge = ChargeData.GetCharge(conn, null, 1, "A-100", 0, "CH-1");
                 Assert.Equal(new DateTime(2027, 6, 30), charge.Verfallsdatum);
                 Assert.True(charge.UserDefinedFields.Contains("USER_IstFreigegeben"));

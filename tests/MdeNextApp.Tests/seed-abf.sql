@@ -29,11 +29,7 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, MengeArt, MultiBelegModus, OnlineAbfBelegModus, OnlineAbfBelegModusTage, Referenzfeld)
 VALUES ('AEK', 'Wareneingang Abf', -1, 1, -1, -1, 3, 0, 1, 0, 'EK')
 GO
--- Server event of AEK on the quantity step: more than the 10 pieces a delivery may hold is refused.
-CREATE PROCEDURE abaspAbfMengePruefen @Artikelnummer varchar(255), @Input varchar(50)
-AS
-SELECT 2 AS Type, 'Menge ' + @Input + ' zu groß für ' + @Artikelnummer AS Message WHERE CAST(@Input AS decimal(18,3)) > 10
-GO
+-- Server event of AEK on the quantity step (abaspAbfMengePruefen): more than the 8 pieces ordered are refused.
 INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'AEK', 1, 'SubmitMenge', 'abaspAbfMengePruefen', -1)
 GO
 -- Picking ("Kommissionierung", VK) of sales process 9602: customer D-ABF1 ordered 3 x ABF-1 (order 96020), picked
@@ -65,11 +61,6 @@ GO
 -- Goods receipt against a target document the ERP put into abaMdeBelege (local source, OnlineAbfBelegModus 0):
 -- document 9603 of supplier K-ABF1 expects 6 x ABF-1 on ABF-01. Type AWE locks the document while it is worked
 -- on and takes its next position from the server's route (property 10027).
-CREATE VIEW abavwAbfSollBelege AS
-SELECT b.Mandant, b.MachineID, b.SessionID, b.MdeBelID, b.MdeBelegkennzeichen, b.InBearbeitung, b.Standort, b.Liefertermin,
-       b.ReferenzBelID, b.FarbeIdHex, b.Matchcode AS Feld1, b.Referenznummer AS Feld2, b.Empfaenger AS Feld3
-FROM abaMdeBelege b WHERE b.IstSollBeleg = -1 AND b.IstVerarbeitet = 0 AND b.MdeBelegkennzeichen = 'AWE'
-GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstEKBeleg, Bestandswirkung, IstSollBeleg, Aktiv, MengeArt, MultiBelegModus, OnlineAbfBelegModus, Referenzfeld, SollbelegView, SollbelegSperrModus)
 VALUES ('AWE', 'Wareneingang Soll', -1, 1, -1, -1, 3, 0, 0, 'EK', 'abavwAbfSollBelege', 1)
 GO

@@ -23,12 +23,6 @@ INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehllis
 GO
 INSERT INTO abaMdeIVLagerplaetze (Mandant, ZaehllisteID, Jahr, PlatzID, Zaehlliste) VALUES (1, 9401, 2026, 9403, 'Inventur INV')
 GO
--- Data source of the count lists (abaMdeBelegarten.SollbelegView of INV): open count lists.
-CREATE VIEW abavwInvZaehllisten AS
-SELECT b.Mandant, b.ZaehllisteID AS ReferenzBelID, 0 AS ReferenzVorID, b.Zaehlliste AS Feld1, NULL AS Standort,
-       (SELECT COUNT(*) FROM abaMdeIVLagerplaetze ml WHERE ml.Mandant = b.Mandant AND ml.ZaehllisteID = b.ZaehllisteID) AS Feld2
-FROM KHKIVBelege b WHERE b.IstVerbucht = 0
-GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, IstInventur, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, SollbelegView)
 VALUES ('INV', 'Inventur', -1, -1, 1, 0, -1, 1, 3, 2, 'abavwInvZaehllisten')
 GO

@@ -2,47 +2,25 @@
 -- Document types SUB* are in no tile group and not assigned to mde1 (the document-type list stays as it is); the tests start them by their Kennzeichen.
 -- Quantities saved by these tests avoid 3 and 7, which the stock-movement tests look for.
 -- The article user fields of the batch and serial-number steps (ChargenConfig, ChargenHelper, serial numbers), as the ERP defines them.
-ALTER TABLE ELBELORArtikel ADD USER_ChargennummerRegel int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_ChargennummerRegel', 4, 'ChargennummerRegel', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_IstExterneChargeNotwendig smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstExterneChargeNotwendig', 1, 'IstExterneChargeNotwendig', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_IstChargeOhneMHD smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstChargeOhneMHD', 1, 'IstChargeOhneMHD', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDManuelleEingabe smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDManuelleEingabe', 3, 'MHDManuelleEingabe', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDME varchar(255) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDME', 10, 'MHDME', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHD int NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHD', 4, 'MHD', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDVorlage datetime NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDVorlage', 8, 'MHDVorlage', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargennummerManuelleEingabe smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_ChargennummerManuelleEingabe', 3, 'ChargennummerManuelleEingabe', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_SeriennummerRegel int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerRegel', 4, 'SeriennummerRegel', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_SeriennummerManuelleEingabe smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerManuelleEingabe', 3, 'SeriennummerManuelleEingabe', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_SeriennummerMHDManuelleEingabe smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerMHDManuelleEingabe', 3, 'SeriennummerMHDManuelleEingabe', 255, -1, 0, 0, 0)
 GO
@@ -103,13 +81,7 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, PalInPalWirkung, MengenVorschlagModus)
 VALUES ('SUBPAL', 'Entnahme Palette', -1, -1, 0, -1, NULL, 3, 0, 0, 0, 4, 0)
 GO
--- Colli article SUB-CO: kg, cartons (Krt) of 10 kg as its colli kind (USER_MengeArtColli 1 = sales unit).
-ALTER TABLE ELBELORArtikel ADD USER_MengeArtColli smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MengeArtColli', 3, 'MengeArtColli', 255, -1, 0, 0, 0)
-GO
--- the position's user field the colli step fills with the number of packages
-ALTER TABLE abaMdeBelegePositionen ADD USER_ColliAnzahl int NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('MDE-Belegposition', 'USER_ColliAnzahl', 4, 'ColliAnzahl', 255, -1, 0, 0, 0)
 GO

@@ -135,13 +135,6 @@ INSERT INTO abaReservierungen (Mandant, Type, PlatzID, Artikelnummer, Auspraegun
 GO
 INSERT INTO abaMdeBelegartenArtikel (ID, Mandant, Kennzeichen, Artikelnummer, AuspraegungID, Mengenvorschlag, Aktiv) VALUES (1, 1, 'WE', 'A-100', 0, 10, -1)
 GO
--- Input resolver of field "Artikel" (api/Input/ParseInput): EAN or article number to the article.
-CREATE PROCEDURE abaProcMdeAppSucheArtikel @inp varchar(255)
-AS
-SELECT a.Artikelnummer, v.AuspraegungID, a.Bezeichnung1 FROM ELBELORArtikel a
-INNER JOIN ELBELORArtikelVarianten v ON v.Mandant = a.Mandant AND v.Artikelnummer = a.Artikelnummer
-WHERE v.EANNummer = @inp OR a.Artikelnummer = @inp
-GO
 -- Reported quantities of order 9001: 3 + 2 of B-200.
 INSERT INTO ELBELORPpsRueckmeldungen (Mandant, Artikelnummer, AuspraegungID, BelID, BelPosID, Typ, Menge) VALUES (1, 'B-200', 1, 9001, 0, 1, 3)
 GO

@@ -89,6 +89,7 @@ Public Class VerleihungJobTests
     Public Sub Print_FillsLotAndStockTables()
         Dim file = TestDatabase.NewFile()
         Dim printDb = Path.Combine(Path.GetTempPath(), "vlh-print-" & Guid.NewGuid().ToString("N") & ".db")
+        RenlarexHost.HostSession.CreateDatabase(printDb, 1, RenlarexHost.HostSession.DefaultUser)
         Using conn As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & printDb)
             conn.Open()
             Using cmd = conn.CreateCommand()

@@ -23,9 +23,17 @@ Public Module TestDatabase
         Return file
     End Function
 
-    ''' <summary>A new print database (SQLite file through the DAO stand-in) with the tables and rows of print\vprt-print.sql.</summary>
+    Private ReadOnly PrintTemplate As New Lazy(Of String)(
+        Function()
+            Dim file = Path.Combine(Path.GetTempPath(), "vprt-print-template-" & Guid.NewGuid().ToString("N") & ".db")
+            HostSession.CreateDatabase(file, 1, HostSession.DefaultUser)
+            Return file
+        End Function)
+
+    ''' <summary>A new print database (SQLite file through the DAO stand-in): the schema (140/sql's print tables) and the rows of print\vprt-print.sql.</summary>
     Public Function NewPrintFile() As String
         Dim file = Path.Combine(Path.GetTempPath(), "vprt-print-" & Guid.NewGuid().ToString("N") & ".db")
+        IO.File.Copy(PrintTemplate.Value, file)
         Using conn As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & file)
             conn.Open()
             Using cmd = conn.CreateCommand()

@@ -11,11 +11,6 @@ INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, BatchID, C
 GO
 INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, USER_EK, USER_KostenMaterial, USER_KostenArbeitsplatz) VALUES (1, 'F-100', 0, 'P-1', 0, 6, 1.5)
 GO
--- the batches' own cost centre and cost unit (user fields of the batch, used before the order's)
-ALTER TABLE ELBELORChargen ADD USER_Kostenstelle varchar(20) NULL
-GO
-ALTER TABLE ELBELORChargen ADD USER_Kostentraeger varchar(20) NULL
-GO
 -- the production order FA 5001 (F-100, 10 pieces), finished on 2026-12-16, cost centre 4000, cost unit F100
 INSERT INTO ELBELORPpsFaBelege (Mandant, BelID, Artikelnummer, AuspraegungID, Sollmenge, Istmenge, Istendtermin, IstBeendet, Kostenstelle, Kostentraeger) VALUES (1, 5001, 'F-100', 0, 10, 10, '2026-12-16', -1, '4000', 'F100')
 GO

@@ -17,9 +17,6 @@ GO
 INSERT INTO ELBELORPpsRessourcenPositionen (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position, RessourceTyp, RessourceNummer, AuspraegungID, Menge)
 VALUES (1, 'D-200', '1', 0, 1, 'MA', 'D-100', 0, 0.6)
 GO
--- the framework contract's user field "location" (052 RahmenvertragBuildEngine finds the planning row again by it)
-ALTER TABLE ELBELORRahmenvertrag ADD USER_Standort varchar(255) NULL
-GO
 DELETE FROM USysClassFields WHERE Class = 'Rahmenvertrag' AND Field = 'USER_Standort'
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES

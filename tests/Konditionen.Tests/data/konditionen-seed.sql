@@ -74,9 +74,6 @@ INSERT INTO ELBELORFestkonten (Mandant, Typ, AbPeriode, Kto) VALUES (1, 2, 0, '1
 GO
 INSERT INTO ELBELORFestkonten (Mandant, Typ, AbPeriode, Kto) VALUES (1, 3, 0, '')
 GO
--- user field of the document types: print the conditions (KOND-07)
-ALTER TABLE ELBELORVKBelegarten ADD USER_IstKonditionenDrucken smallint NULL
-GO
 DELETE FROM USysClassFields WHERE Class = 'VKBelegart' AND Field = 'USER_IstKonditionenDrucken'
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_IstKonditionenDrucken', 3, 'Konditionen drucken', 255, -1, 0, 0, 0)

@@ -2,14 +2,7 @@
 -- PPS release switched on (250200461) with MDE document type PPS (250200463, a PPS target document type whose
 -- material lines follow the order's material list, StuecklistenModusRL 1). The packing flags are user fields of the
 -- order positions.
-IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_IstPackstueck') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_IstPackstueck smallint NULL END
-GO
-IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_IstPackstueckMdeFreigabe') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_IstPackstueckMdeFreigabe smallint NULL END
-GO
 UPDATE ELBELORPpsFaBelege SET IstEingelastet = -1 WHERE Mandant = 1 AND BelID = 7001
-GO
--- the product A-100 (a production article) and its material B-200 (20 pieces for the order)
-IF COL_LENGTH('ELBELORArtikel', 'USER_IstPackstueck') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_IstPackstueck smallint NULL END
 GO
 DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('A-100', 'B-200')
 GO

@@ -1,10 +1,6 @@
 -- Seed for 015's picking area transfer (VMDE-11, MdeKommLagerUmlagerungsBelege): stores UQ (area NACHSCHUB, 30 pieces
 -- of U-200 on its base place 61) and UZ (area KOMMI, base place 62, 2 pieces); a sales demand of 12 pieces of U-200 due
 -- 2026-12-21 (ELBELORDispoArtikel, negative = outflow); MDE target document type C-UM.
-ALTER TABLE ELBELORLagerorte ADD USER_MdeKomBereich varchar(255) NULL
-GO
-ALTER TABLE ELBELORLagerorte ADD USER_MdeKomPrio int NULL
-GO
 DELETE FROM ELBELORArtikelgruppen WHERE Mandant = 1 AND Artikelgruppe = 'UMLAG'
 GO
 INSERT INTO ELBELORArtikelgruppen (Mandant, Hauptartikelgruppe, VaterArtikelgruppe, Artikelgruppe, Bezeichnung) VALUES (1, 'UMLAG', 'UMLAG', 'UMLAG', 'Umlagerung')

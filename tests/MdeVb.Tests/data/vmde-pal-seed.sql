@@ -3,81 +3,6 @@
 -- (shipping units of 2026) with article A-100 on place 11. Article, places and customer come from vmde-seed.sql.
 -- Runs on every start of the host runner: each block first removes its rows.
 -- the article's label and batch user fields the pallet label settings read (019's EtikettenConfigDataProvider)
-ALTER TABLE ELBELORArtikel ADD USER_ChargenProbeJePalette int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenProbeJePaletteWdhTyp int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargennummerManuelleEingabe int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselJeFertigungsauftrag int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachDatumswechsel int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachMenge int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachMengeDiff int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachSchicht int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachZeit int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselNachZeitME varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargenwechselWEFortsetzen int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettMitChargendialog int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettAnzahl int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettBericht varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettDrucker varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_DruckAnalysezertifikat int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_FAChargeOhneMHDWechsel smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_HandelseinheitME varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_IstScannerMHDAutovergabe int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDManuelleEingabe smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MehrproduktionZulaessig int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MitChargenAnalysenEK int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MitChargenAnalysenVK int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MitQSPruefung smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PAO int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PAOHinweis varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PAOME varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PalAssiAufteilungMengeManuell int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PickPlatzID int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PreisHandelseinheit1 decimal(21,8) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_QSPruefungSperrgrund varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VerweildauerEndverbraucher int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VerweildauerHersteller int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VerweildauerModus int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VerweildauerVerkaufsstelle int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VerweildauerZentrallager int NULL
-GO
--- the store's production flag (read by the online picking: no target pallet on a production store)
-ALTER TABLE ELBELORLagerorte ADD USER_IstProduktionslager smallint NULL
-GO
 -- movement type IU: the internal transfer of pallets the pallet manager books
 DELETE FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'IU'
 GO
@@ -88,9 +13,6 @@ GO
 DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft IN (250203920, 250203938)
 GO
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250203920, 0, '*', '4012345', 0), (1, 250203938, 0, '*', '3', 0)
-GO
--- the capture kind of a PPS feedback (user field the overall feedback reads)
-ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_ErfassungsTyp smallint NULL
 GO
 DELETE FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit BETWEEN 2001 AND 2009
 GO

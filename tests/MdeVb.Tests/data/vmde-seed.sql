@@ -64,12 +64,7 @@ GO
 INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, Projekt, GG, GGBestellt, GGBestelltWirkung, GGGeliefert, GGGeliefertWirkung, Lagerbuchung, LagerbuchungWirkung, FibuUebergabe)
 VALUES ('EVS', 'Versandbeleg', 0, 0, 0, 0, 0, 0, 0, 0, 0)
 GO
-ALTER TABLE ELBELOREKBelegarten ADD USER_MitPaletten smallint NULL
-GO
 UPDATE ELBELOREKBelegarten SET USER_MitPaletten = -1 WHERE Kennzeichen = 'EVS'
-GO
--- the user field of the sales document types that sets how the MDE release counts quantities (0: as captured)
-ALTER TABLE ELBELORVKBelegarten ADD USER_MdeBelegFreigabeMengeModus smallint NULL
 GO
 UPDATE ELBELORVKBelegarten SET USER_MdeBelegFreigabeMengeModus = 0 WHERE Kennzeichen IN ('VVB', 'VVL')
 GO

@@ -1,10 +1,7 @@
 -- VPPS-09 (155 GesamtFM, total completion with retrograde booking), on top of tests/RueckmeldungEngine.Tests/data/vpps10.sql:
 -- M-200 is booked retrogradely (article user field), the finished goods are received with the total completion (59012 = 2),
 -- the open remainder is booked (59008 = 2), work places too (59005 = -1); the feedback user fields GesamtFM sets.
-ALTER TABLE ELBELORArtikel ADD USER_RetrogradBuchen smallint NULL;
 UPDATE ELBELORArtikel SET USER_RetrogradBuchen = -1 WHERE Mandant = 1 AND Artikelnummer = 'M-200';
-ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_IstVerwendetInGesamtFM smallint NULL;
-ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_RueckmeldungArt smallint NULL;
 DELETE FROM USysClassFields WHERE Class = 'abaPpsRueckmeldung';
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
  ('abaPpsRueckmeldung', 'USER_IstVerwendetInGesamtFM', 2, 'IstVerwendetInGesamtFM', 2, -1, 0, 0, 0),

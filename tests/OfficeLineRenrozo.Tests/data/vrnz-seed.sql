@@ -1,6 +1,4 @@
 -- Company data for 138/162 batch and serial records (VRNZ-16, VRNZ-17): user fields of the classes Charge and Seriennummer.
-ALTER TABLE ELBELORChargen ADD USER_IstFreigegeben smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_IstFreigegeben', 3, 'IstFreigegeben', 2, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_ChargeExtern', 10, 'ChargeExtern', 255, -1, 0, 0, 0)

@@ -1,34 +1,7 @@
 -- Company data for the batch origin XML (133) and its COM face (148), the batch-XML jobs (051) and their tasks (004):
 -- VRNZ-12 ... VRNZ-15, COM-04, TASK-01, TASK-02, RNZ-54.
--- The user fields the XML code reads, as the ERP defines them (column + USysClassFields).
-ALTER TABLE ELBELORArtikel ADD USER_ChargeXMLImport smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ChargeXMLExport smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLProductClass varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLCorporateGroup varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLProductSort varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLPictureKey varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLVideoKey varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLMultiPictureKeys varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLTierart varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLTeilstueck varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLTeilstueckTierart varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_XMLTeilstueckBezeichnung varchar(255) NULL
-GO
-ALTER TABLE ELBELORKontokorrent ADD USER_SupplierCode varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikelKunden ADD USER_XMLContractNumber varchar(255) NULL
-GO
+-- The user fields the XML code reads, as the ERP registers them (USysClassFields; the columns are
+-- in stubs/RenlarexHost/ErpSchema.sql).
 -- Export and import folders of the XML files (company properties 250203837, 250203838).
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250203837, 0, '*', '/tmp/vrnzxml/export'), (1, 250203838, 0, '*', '/tmp/vrnzxml/import')
 GO

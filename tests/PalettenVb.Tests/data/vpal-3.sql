@@ -1,17 +1,6 @@
 -- Company 1 for the pallet label jobs, the applicator import and the pallet processing VPAL-15 … VPAL-17 (151).
 -- Ids and document numbers 3000–3999, articles 'PC-…'. Seeded after vpal-1.sql (its article user fields).
 -- Batch template of a production order (user field the applicator's print job reads).
-ALTER TABLE ELBELORPpsFaBelege ADD USER_ChargePalVorlage varchar(255) NULL
-GO
--- Batch user fields the current batch of a machine and order is looked up by.
-ALTER TABLE ELBELORChargen ADD USER_MaschinenNr varchar(255) NULL
-GO
-ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL
-GO
-ALTER TABLE ELBELORChargen ADD USER_SchichtID int NULL
-GO
-ALTER TABLE ELBELORChargen ADD USER_IstFreigegeben smallint NULL
-GO
 -- Bins 3001 (production) and 3002 (finished goods) in store PC.
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, Dimensionsebene, IstGesperrt) VALUES (3001, 1, 'PC', 'PC-01', 'Produktion', 1, 0)
 GO

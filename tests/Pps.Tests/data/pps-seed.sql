@@ -7,9 +7,6 @@ DELETE FROM ELBELORPpsRessourcenPositionen WHERE Mandant = 1 AND Artikelnummer =
 INSERT INTO ELBELORPpsRessourcenPositionen (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position, RessourceTyp, RessourceNummer, AuspraegungID, Menge)
 VALUES (1, 'P-100', '1', 0, 1, 'MA', 'M-200', 0, 2), (1, 'P-100', '1', 0, 2, 'AG', 'MONT', 0, 1);
 ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_Bemerkung varchar(255) NULL;
-ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_ErfassungsTyp smallint NULL;
-ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_IstRuesten smallint NULL;
-ALTER TABLE abaPpsRueckmeldungenUserFields ADD USER_IstZusatzVerbrauch smallint NULL;
 -- company settings of the total completion: material, work place and external feedback booked automatically (-1)
 DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft IN (59005, 59011) AND Jahr = 0 AND PartnerId = '*';
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 59005, 0, '*', '-1'), (1, 59011, 0, '*', '-1');

@@ -19,7 +19,6 @@ INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Bele
 VALUES (1, 1, 'VVB', 5001, '2026-12-01', 2026, 2026012, 'D100', 1, 'sa', '2026-12-20', 'EUR', 2, 0, -1),
        (1, 2, 'VVL', 6001, '2026-12-10', 2026, 2026012, 'D100', 1, 'sa', '2026-12-20', 'EUR', 2, 0, 0)
 GO
-GO
 INSERT INTO ELBELORVKBelegeVorgaenge (Mandant, BelID, VorID) VALUES (1, 1, 1), (1, 2, 1)
 GO
 INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis)
@@ -30,41 +29,7 @@ GO
 -- availability (101/102): the check for sales is on (property 250204119); VVB checks before save (mode 1: a warning)
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250204119, 0, '*', '1')
 GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_PruefeVerfuegbarkeitBelegBeforeSave smallint
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_PruefeVerfuegbarkeitBelegTransform smallint
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_PruefeVerfuegbarkeitPosEingabe smallint
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_PruefeAuslieferungAb smallint
-GO
 UPDATE ELBELORVKBelegarten SET USER_PruefeVerfuegbarkeitBelegBeforeSave = 1, USER_PruefeVerfuegbarkeitBelegTransform = 1, USER_PruefeVerfuegbarkeitPosEingabe = 1, USER_PruefeAuslieferungAb = 0 WHERE Kennzeichen = 'VVB'
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitAnzeigeFixtermin smallint
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitHinweistext smallint
-GO
-ALTER TABLE ELBELORKontokorrent ADD USER_MitVerfuegbarkeitAnzeigeFixtermin smallint
-GO
-ALTER TABLE ELBELORKontokorrent ADD USER_Teilmengenlieferung smallint
-GO
-ALTER TABLE ELBELORKontokorrent ADD USER_LieferungChargenrein smallint
-GO
--- the warehouse, order-confirmation-date and pre-order fields of availability (verf-128-seed.sql and verf-task-seed.sql fill them)
-ALTER TABLE ELBELORLagerorte ADD USER_VerfuegbarkeitTransportzeit int
-GO
-ALTER TABLE ELBELORLagerorte ADD USER_BeruecksichtigungInVerfuegbarkeit smallint
-GO
-ALTER TABLE ELBELORVKBelegePositionen ADD USER_OCDate datetime
-GO
-ALTER TABLE ELBELORArtikel ADD USER_OCDate datetime
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_VerfuegbarkeitVorbestellt smallint
-GO
--- today's available quantity per variant (USER_MengeVerfuegbarHeute); A-100 is due for recalculation
-ALTER TABLE ELBELORArtikelVarianten ADD USER_MengeVerfuegbarHeute decimal(21,8)
-GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_VerschiebungLieferterminDone datetime
 GO
 INSERT INTO ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) VALUES (1, 'A-100', 0)
 GO

@@ -1,19 +1,5 @@
 -- Company 1 for the rough production plan VPPS-07/08 (022), on top of vpps10.sql: work place AP1 (capacity 40 a week) is
 -- shown in the plan of user sa; FA 1001/1002 (P-100) start in week 51 of 2026. Article P-100 packs 5 to a pallet.
-IF COL_LENGTH('ELBELORPpsFaBelege', 'USER_Reihenfolge') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelege ADD USER_Reihenfolge int NULL END
-GO
-IF COL_LENGTH('ELBELORPpsArbeitsplaetze', 'USER_Verpackungslinie') IS NULL BEGIN ALTER TABLE ELBELORPpsArbeitsplaetze ADD USER_Verpackungslinie varchar(255) NULL END
-GO
-IF COL_LENGTH('ELBELORPpsArbeitsplaetze', 'USER_IstAnzeigeGrobplanZulaessig') IS NULL BEGIN ALTER TABLE ELBELORPpsArbeitsplaetze ADD USER_IstAnzeigeGrobplanZulaessig smallint NULL END
-GO
-IF COL_LENGTH('ELBELORPpsArbeitsplaetze', 'USER_Kapazitaet') IS NULL BEGIN ALTER TABLE ELBELORPpsArbeitsplaetze ADD USER_Kapazitaet decimal(21,8) NULL END
-GO
-IF COL_LENGTH('ELBELORArtikelVarianten', 'USER_GewichtVkNetto') IS NULL BEGIN ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtVkNetto decimal(21,8) NULL END
-GO
-IF COL_LENGTH('ELBELORArtikelVarianten', 'USER_GewichtVkBrutto') IS NULL BEGIN ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtVkBrutto decimal(21,8) NULL END
-GO
-IF COL_LENGTH('ELBELORArtikel', 'USER_VPVKUmrechnung') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_VPVKUmrechnung decimal(21,8) NULL END
-GO
 UPDATE ELBELORPpsArbeitsplaetze SET USER_Verpackungslinie = 'L1', USER_IstAnzeigeGrobplanZulaessig = -1, USER_Kapazitaet = 40 WHERE Mandant = 1 AND Arbeitsplatznummer = 'AP1'
 GO
 UPDATE ELBELORArtikel SET USER_VPVKUmrechnung = 5 WHERE Mandant = 1 AND Artikelnummer = 'P-100'

@@ -1,11 +1,6 @@
 -- Company 1 for VPPS-02/03/06 (021), after vpps21.sql.
 -- VPPS-06/02: the stock of main warehouse HL (bin HL-01: 100 x M-200, pallet 1101 holds 50 of them) is kept historically
-IF COL_LENGTH('ELBELORLagerorte', 'USER_HistLagerbestaendeSpeichern') IS NULL BEGIN ALTER TABLE ELBELORLagerorte ADD USER_HistLagerbestaendeSpeichern smallint NULL END
-GO
 INSERT INTO ELBELORLagerorte (Lagerkennung, Mandant, Bezeichnung, USER_HistLagerbestaendeSpeichern) SELECT 'HL', 1, 'Hauptlager', -1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerorte WHERE Mandant = 1 AND Lagerkennung = 'HL')
-GO
--- the batch's purchase price (user field, the historic batch stock's price)
-IF COL_LENGTH('ELBELORChargen', 'USER_EK') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_EK decimal(21,8) NULL END
 GO
 UPDATE ELBELORLagerplatzbestaende SET Lagerkennung = (SELECT ELBELORLagerplaetze.Lagerkennung FROM ELBELORLagerplaetze WHERE ELBELORLagerplaetze.Mandant = ELBELORLagerplatzbestaende.Mandant AND ELBELORLagerplaetze.PlatzID = ELBELORLagerplatzbestaende.PlatzID) WHERE Mandant = 1
 GO
@@ -13,10 +8,6 @@ GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) SELECT 1, 'AM', 'Abgang Materialverbrauch', -1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'AM')
 GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) SELECT 1, 'ZM', 'Zugang Materialkorrektur', 1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'ZM')
-GO
--- VPPS-03: FA 1201 (10 x P-100) has two sub-order positions (resource type UA) merged with their orders: FA 1202 (4 x M-200)
--- and FA 1203 (6 x M-200)
-IF COL_LENGTH('ELBELORPpsFaBelegePositionen', 'USER_MitUnterAuftragZusammenfassen') IS NULL BEGIN ALTER TABLE ELBELORPpsFaBelegePositionen ADD USER_MitUnterAuftragZusammenfassen smallint NULL END
 GO
 INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt)
 VALUES (1201, 1, 0, 2026, 1201, 'P-100', 'Produkt', 'PRODUKT', 10, 10, 0, '2026-12-21', '2026-12-23', 0, 0, 0, 2, 'EF', -1, 0, ''),

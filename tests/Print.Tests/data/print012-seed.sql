@@ -49,9 +49,6 @@ INSERT INTO ELBELORDruckbelege (Druckbeleg, Typ, Report, PartnerId, LoesungId) V
 GO
 INSERT INTO ELBELORDruckbelege (Druckbeleg, Typ, Report, PartnerId, LoesungId) VALUES (1, 4100, 'Bestellung', 'Sage', 'Wawi')
 GO
--- the export mode of a document type (user field USER_ExportModus: 0 no export, 1 always, 2 by the account's USER_PdfExport)
-ALTER TABLE ELBELORVKBelegarten ADD USER_ExportModus smallint NULL
-GO
 DELETE FROM USysClassFields WHERE Class = 'VKBelegart' AND Field = 'USER_ExportModus'
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_ExportModus', 2, 'ExportModus', 2, -1, 0, 0, 0)

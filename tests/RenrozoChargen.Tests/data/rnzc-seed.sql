@@ -1,14 +1,7 @@
 -- Company 1 for the RENROZO batch handlers (086). Load after rnz-userfields.sql and rnz-seed.sql.
 -- User fields of the production order head the batch generation writes: batch of the order, last best-before date.
-ALTER TABLE ELBELORPpsFaBelege ADD USER_ChargePalVorlage varchar(50) NULL
-GO
-ALTER TABLE ELBELORPpsFaBelege ADD USER_FALetztesMHD datetime NULL
-GO
 -- User "lager" may not change the lock-reason form (no update right on abaFrmMainSperrgruende).
 INSERT INTO USysSecurityPrivileges (UserName, Mandant, Permission, [Option], Recht, Erlaubt) VALUES ('lager', 1, 'abaFrmMainSperrgruende', 'Form', 'U', 0)
-GO
--- Batch user field the batch master screen shows: the quantity produced (RNZ-13).
-ALTER TABLE ELBELORChargen ADD USER_Fertigungsmenge decimal(18,4) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_Fertigungsmenge', 6, 'Fertigungsmenge', 255, -1, 0, 0, 0)
 GO

@@ -1,13 +1,4 @@
 -- Company 1 for the pallet jobs (026). Load after rnz-userfields.sql and rnz-seed.sql.
--- Columns of LadungstraegerItem that 160's pallet tables lack (160/sql runs after 026/sql).
-ALTER TABLE abaPalettenLadungstraeger ADD Volumen decimal(21,8) NULL
-GO
-ALTER TABLE abaPalettenLadungstraeger ADD Raumgewicht decimal(21,8) NULL
-GO
-ALTER TABLE abaLadungstraeger ADD Volumen decimal(21,8) NULL
-GO
-ALTER TABLE abaLadungstraeger ADD Raumgewicht decimal(21,8) NULL
-GO
 -- Plant number (GLN) 4012345, SSCC reserve digit 3, pallet id format 8 digits, release status for new pallets: released (3).
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203920, 0, 1, 'Betriebsnummer', '4012345', '*')
 GO

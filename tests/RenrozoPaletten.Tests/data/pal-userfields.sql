@@ -1,54 +1,28 @@
 -- User fields of the pallet code (026 Extensions.ToPalettenConfig): pallet label, units, packing scheme on the article,
--- weights on the article variant (USysClassFields + column). Load before pal-seed.sql.
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettName varchar(255) NULL
-GO
+-- weights on the article variant (USysClassFields rows; the columns are in stubs/RenlarexHost/ErpSchema.sql). Load before pal-seed.sql.
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettName', 1, 'PalettenetikettName', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettDrucker varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettDrucker', 1, 'PalettenetikettDrucker', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettAnzahl int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettAnzahl', 3, 'PalettenetikettAnzahl', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettName2 varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettName2', 1, 'PalettenetikettName2', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettDrucker2 varchar(255) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettDrucker2', 1, 'PalettenetikettDrucker2', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettAnzahl2 int NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettAnzahl2', 3, 'PalettenetikettAnzahl2', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettNameVk varchar(255) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettNameVk', 1, 'PalettenetikettNameVk', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettDruckerVk varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettDruckerVk', 1, 'PalettenetikettDruckerVk', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_PalettenetikettAnzahlVk int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PalettenetikettAnzahlVk', 3, 'PalettenetikettAnzahlVk', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VaterpalettenEtikettBericht varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_VaterpalettenEtikettBericht', 1, 'VaterpalettenEtikettBericht', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_VaterpalettenEtikettDrucker varchar(255) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_VaterpalettenEtikettDrucker', 1, 'VaterpalettenEtikettDrucker', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_VaterpalettenEtikettAnzahl int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_VaterpalettenEtikettAnzahl', 3, 'VaterpalettenEtikettAnzahl', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VaterpalettenEtikettLadungstraeger varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_VaterpalettenEtikettLadungstraeger', 1, 'VaterpalettenEtikettLadungstraeger', 255, -1, 0, 0, 0)
 GO
@@ -58,87 +32,45 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_EANHandelseinheit', 1, 'EANHandelseinheit', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_NVENummernkreis varchar(255) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_NVENummernkreis', 1, 'NVENummernkreis', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_VPVKUmrechnung decimal(21,8) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_VPVKUmrechnung', 6, 'VPVKUmrechnung', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_UmrechnungPaletteVerbraucherVP decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_UmrechnungPaletteVerbraucherVP', 6, 'UmrechnungPaletteVerbraucherVP', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_CUinVKME decimal(21,8) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_CUinVKME', 6, 'CUinVKME', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_UmrechnungHandelseinheit decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_UmrechnungHandelseinheit', 6, 'UmrechnungHandelseinheit', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_UmrechnungVerbrauchereinheit float NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_UmrechnungVerbrauchereinheit', 7, 'UmrechnungVerbrauchereinheit', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_MengeartHandelseinheit smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MengeartHandelseinheit', 2, 'MengeartHandelseinheit', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MengeartVerbrauchereinheit smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MengeartVerbrauchereinheit', 2, 'MengeartVerbrauchereinheit', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_VerbraucherEinheitME varchar(255) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_VerbraucherEinheitME', 1, 'VerbraucherEinheitME', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_PaletteMengeIstAenderbar smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_PaletteMengeIstAenderbar', 4, 'PaletteMengeIstAenderbar', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_StckLage smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_StckLage', 2, 'StckLage', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikel ADD USER_Lagen smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_Lagen', 2, 'Lagen', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikel ADD USER_LageHoehe decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_LageHoehe', 6, 'LageHoehe', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtBasisNetto decimal(21,8) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtBasisNetto', 6, 'GewichtBasisNetto', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtBasisBrutto decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtBasisBrutto', 6, 'GewichtBasisBrutto', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtLMENetto decimal(21,8) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtLMENetto', 6, 'GewichtLMENetto', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtLMEBrutto decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtLMEBrutto', 6, 'GewichtLMEBrutto', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtVKNetto decimal(21,8) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtVKNetto', 6, 'GewichtVKNetto', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtVKBrutto decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtVKBrutto', 6, 'GewichtVKBrutto', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtVPNetto decimal(21,8) NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtVPNetto', 6, 'GewichtVPNetto', 255, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELORArtikelVarianten ADD USER_GewichtVPBrutto decimal(21,8) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('ArtikelVarianten', 'USER_GewichtVPBrutto', 6, 'GewichtVPBrutto', 255, -1, 0, 0, 0)
 GO

@@ -1,28 +1,7 @@
 -- Company 1 for the print data of pallets, load carriers and batches (140, VPRT-01). Ids and document numbers 7000–7999,
 -- articles 'PR-…'.
--- User fields the batch print reads: the analysis certificate flag of the customer and of the article, the production
--- order and release of a batch; the automatic load carriers of a document type.
-IF COL_LENGTH('ELBELORKontokorrent', 'USER_DruckAnalysezertifikat') IS NULL BEGIN ALTER TABLE ELBELORKontokorrent ADD USER_DruckAnalysezertifikat smallint NULL END
-GO
-IF COL_LENGTH('ELBELORArtikel', 'USER_DruckAnalysezertifikat') IS NULL BEGIN ALTER TABLE ELBELORArtikel ADD USER_DruckAnalysezertifikat int NULL END
-GO
+-- The article's analysis certificate flag that the batch print reads, registered as a user field of class Artikel.
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) SELECT 'Artikel', 'USER_DruckAnalysezertifikat', 3, 'DruckAnalysezertifikat', 255, -1, 0, 0, 0 WHERE NOT EXISTS (SELECT 1 FROM USysClassFields WHERE Class = 'Artikel' AND Field = 'USER_DruckAnalysezertifikat')
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_FaBelID') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL END
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_IstFreigegeben') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_IstFreigegeben smallint NULL END
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_Freigabedatum') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_Freigabedatum datetime NULL END
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_FreigegebenVon') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_FreigegebenVon varchar(255) NULL END
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_Sperrgrund') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_Sperrgrund smallint NULL END
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_SchichtID') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_SchichtID int NULL END
-GO
-IF COL_LENGTH('ELBELORChargen', 'USER_Schichtnummer') IS NULL BEGIN ALTER TABLE ELBELORChargen ADD USER_Schichtnummer smallint NULL END
-GO
-IF COL_LENGTH('ELBELORVKBelegarten', 'USER_MitLadungstraegerAuto') IS NULL BEGIN ALTER TABLE ELBELORVKBelegarten ADD USER_MitLadungstraegerAuto smallint NULL END
 GO
 -- Customer D70000 (prints analysis certificates) and article PR-100 (Gouda 1 kg, base unit Stk, certificate flag 1).
 INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1) VALUES (7001, 1, 'Feinkost Muster')

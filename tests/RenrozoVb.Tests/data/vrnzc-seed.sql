@@ -4,8 +4,6 @@ INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Matchcode, Bas
 GO
 INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 1, 1, 'CH-ART', 0, 'B1', 40)
 GO
-ALTER TABLE ELBELORKontokorrent ADD USER_CheckFreigabeStatusChFuerStatusOP smallint NULL
-GO
 INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Aktiv, USER_CheckFreigabeStatusChFuerStatusOP) VALUES ('L70000', 'L', 1, 'SCHLACHTHOF', -1, -1)
 GO
 -- batches: B1 released (3), B2 locked (1)
@@ -31,15 +29,7 @@ INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUE
 GO
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250203898, 0, 1, 'QS-Klaerung', '*')
 GO
--- VRNZ-01: the purchase invoice type keeps analysis characteristics; CH-ART is QS-checked (batches get block reason 5 on
--- receipt); the position's origin goes to its batch (user field Herkunft of class Charge)
-ALTER TABLE ELBELOREKBelegarten ADD USER_MitChargenAnalysenKto smallint NULL
-GO
 UPDATE ELBELOREKBelegarten SET USER_MitChargenAnalysenKto = -1 WHERE Kennzeichen = 'ERE'
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MitQSPruefung smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_QSPruefungSperrgrund varchar(255) NULL
 GO
 UPDATE ELBELORArtikel SET USER_MitQSPruefung = -1, USER_QSPruefungSperrgrund = '5' WHERE Artikelnummer = 'CH-ART'
 GO
@@ -56,10 +46,6 @@ INSERT INTO ELBELORPpsFaBelege (Mandant, BelID) VALUES (1, 601)
 GO
 INSERT INTO ELBELORPpsFaBelegePositionen (Mandant, BelID, BelPosID, Position, RessourceTyp, RessourceNummer, Menge) VALUES (1, 601, 6011, 1, 'MA', 'CH-ART', 5)
 GO
--- VRNZ-03: FA 601 makes FW-ART, whose expiry is the oldest of the material batches withdrawn for the order (B1 31.01.2027,
--- B2 28.02.2027); its finished batch F1 has none yet
-ALTER TABLE ELBELORArtikel ADD USER_MHDSonderregel varchar(255) NULL
-GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Matchcode, Basismengeneinheit, Lagerfuehrung, Chargenpflicht, Aktiv, USER_MHDSonderregel) VALUES (1, 'FW-ART', 'Bratwurst', 'WURST', 'kg', -1, 1, -1, 'Verfallsdatum (ältestes MHD aus Materialentnahmen)')
 GO
 INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, abaFreigabeStatus) VALUES (1, 'FW-ART', 0, 'F1', 0)
@@ -72,27 +58,7 @@ INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Me
 GO
 INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Menge) VALUES (1, 72, 'B1', 2)
 GO
--- VRNZ-21/05: the expiry rule of CH-ART: 10 days from production
-ALTER TABLE ELBELORArtikel ADD USER_MHD int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDMax int NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDME varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDManuelleEingabe smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_FAChargeOhneMHDWechsel smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDaufTagImMonat smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDaufWochentag smallint NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_MHDVorlage datetime NULL
-GO
 UPDATE ELBELORArtikel SET USER_MHD = 10, USER_MHDME = 'd' WHERE Artikelnummer = 'CH-ART'
-GO
--- the batch's production order (user field FaBelID of class Charge)
-ALTER TABLE ELBELORChargen ADD USER_FaBelID int NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0)
 GO

@@ -1,52 +1,25 @@
 -- Company data for the VB serial numbers (141), VRNZ-18 ... 20: serial-managed article SN-ART (Nachweispflicht 1) with
 -- serial numbers SN1001 (machine M1, order 701) and SN1002 (machines M1,M2), both unchecked (2); SN1001 lies on pallet 5101.
 -- The user fields of class Seriennummer (abaSeriennummern) the serial functions read and write.
-ALTER TABLE abaSeriennummern ADD USER_SchichtID int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_SchichtID', 4, 'SchichtID', 4, -1, 0, 0, 0)
-GO
-ALTER TABLE abaSeriennummern ADD USER_Schichtnummer smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Schichtnummer', 3, 'Schichtnummer', 2, -1, 0, 0, 0)
 GO
-ALTER TABLE abaSeriennummern ADD USER_FaBelID int NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0)
-GO
-ALTER TABLE abaSeriennummern ADD USER_MaschinenNr varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_MaschinenNr', 10, 'MaschinenNr', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE abaSeriennummern ADD USER_ErstelltDatum datetime NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_ErstelltDatum', 8, 'ErstelltDatum', 8, -1, 0, 0, 0)
-GO
-ALTER TABLE abaSeriennummern ADD USER_IstFreigegeben smallint NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_IstFreigegeben', 1, 'IstFreigegeben', 2, -1, 0, 0, 0)
 GO
-ALTER TABLE abaSeriennummern ADD USER_Freigabedatum datetime NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Freigabedatum', 8, 'Freigabedatum', 8, -1, 0, 0, 0)
-GO
-ALTER TABLE abaSeriennummern ADD USER_FreigegebenVon varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_FreigegebenVon', 10, 'FreigegebenVon', 255, -1, 0, 0, 0)
 GO
-ALTER TABLE abaSeriennummern ADD USER_IstInaktiv smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_IstInaktiv', 1, 'IstInaktiv', 2, -1, 0, 0, 0)
 GO
-ALTER TABLE abaSeriennummern ADD USER_Sperrgrund smallint NULL
-GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Sperrgrund', 3, 'Sperrgrund', 2, -1, 0, 0, 0)
-GO
--- the sample label of an article (user fields of class Artikel): SN-ART prints on its own printer ZEBRA2
-ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettDrucker varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettBericht varchar(255) NULL
-GO
-ALTER TABLE ELBELORArtikel ADD USER_ProbenetikettAnzahl smallint NULL
 GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Matchcode, Basismengeneinheit, DezimalstellenBasis, Lagermengeneinheit, DezimalstellenLager, UmrechnungsFaktorLME, Lagerfuehrung, Lagerplatzzuordnung, Nachweispflicht, PlatzID, Entnahmeverfahren, Aktiv, IstFertigungsartikel, USER_ProbenetikettDrucker) VALUES (1, 'SN-ART', 'Motor', 'MOTOR', 'Stk', 0, 'Stk', 0, 1, -1, -1, 1, 12, '', -1, -1, 'ZEBRA2')
 GO

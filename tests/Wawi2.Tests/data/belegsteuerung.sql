@@ -35,10 +35,6 @@ UPDATE ELBELORVKBelege SET WKz = 'USD', Liefertermin = '2026-12-24' WHERE Mandan
 GO
 UPDATE ELBELORVKBelege SET Liefertermin = NULL WHERE Mandant = 1 AND BelID = 2
 GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeLieferterminAusVorbeleg smallint
-GO
-ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeWkzAusVorbeleg smallint
-GO
 UPDATE ELBELORVKBelegarten SET USER_UebernahmeLieferterminAusVorbeleg = -1, USER_UebernahmeWkzAusVorbeleg = -1 WHERE Kennzeichen = 'VVL'
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
@@ -46,11 +42,6 @@ VALUES ('VKBelegart', 'USER_UebernahmeLieferterminAusVorbeleg', 2, 'Liefertermin
        ('VKBelegart', 'USER_UebernahmeWkzAusVorbeleg', 2, 'Währung aus Vorbeleg', 2, -1, 0, 0, 0)
 GO
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250207301, 0, '*', '4')
-GO
--- the take-over of surcharges is switched by a user field of the document type and one of the account (off here)
-ALTER TABLE ELBELORVKBelegarten ADD USER_UebernahmeZuschlagVorbeleg smallint
-GO
-ALTER TABLE ELBELORKontokorrent ADD USER_UebernahmeZuschlagVorbeleg smallint
 GO
 UPDATE ELBELORVKBelegarten SET USER_UebernahmeZuschlagVorbeleg = 0
 GO
@@ -80,23 +71,9 @@ GO
 INSERT INTO ELBELORArtikelZubehoer (ZubehoerID, Mandant, UrsprungsArt, Ursprungsnummer, UrsprungsAuspraegungID, ZubehoerArt, Zubehoernummer, ZubehoerAuspraegungID, Automatisch, Mengenberechnung, MengenFaktor, Basismengeneinheit, Preisgrundlagen, ManuellerPreis, PreislisteID)
 VALUES (1, 1, 0, 'A-100', 0, 0, 'K-1', 0, -1, 2, 0.0833333, 'Stk', 1, 0.40, 0)
 GO
-ALTER TABLE ELBELOREKBelegarten ADD USER_AutoZubehoer smallint
-GO
 UPDATE ELBELOREKBelegarten SET USER_AutoZubehoer = -1 WHERE Kennzeichen = 'EEB'
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('EKBelegart', 'USER_AutoZubehoer', 2, 'Zubehör automatisch', 2, -1, 0, 0, 0)
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD USER_UrsprungsID int
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerKennung smallint
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerID int
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerText varchar(255)
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextHTML varchar(255)
-GO
-ALTER TABLE ELBELOREKBelegePositionen ADD USER_ZubehoerTextRTF varchar(255)
 GO
 UPDATE ELBELOREKBelegePositionen SET USER_UrsprungsID = 301, USER_ZubehoerID = 0, USER_ZubehoerKennung = 1024, USER_ZubehoerText = '', USER_ZubehoerTextHTML = '', USER_ZubehoerTextRTF = '' WHERE Mandant = 1 AND BelPosID = 301
 GO
