@@ -732,6 +732,13 @@ CREATE TABLE ELBELORVKBelege (
     USER_MdeKommissionierStatus smallint NULL,
     USER_Packfach varchar(255) NULL,
     USER_GelangenRueckerhalt smallint NULL,
+    A0Anrede varchar(255) NULL,
+    A0Name1 varchar(255) NULL,
+    A0Name2 varchar(255) NULL,
+    A0Zusatz varchar(255) NULL,
+    A0Strasse varchar(255) NULL,
+    A0PLZ varchar(255) NULL,
+    A0Ort varchar(255) NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO
@@ -793,6 +800,7 @@ CREATE TABLE ELBELORVKBelegarten (
     USER_ZusatzkostenRueckstellungenModus smallint NULL,
     USER_ZusatzkostenWirkung smallint NULL,
     USER_UebernahmeZusatzkostenVorbeleg smallint NULL,
+    IstSammelbeleg smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
 )
@@ -857,6 +865,13 @@ CREATE TABLE ELBELOREKBelege (
     Referenznummer varchar(255) NULL,
     USER_CharAnaLiefBewertungIgnore smallint NULL,
     USER_MdeKommissionierStatus smallint NULL,
+    A0Anrede varchar(255) NULL,
+    A0Name1 varchar(255) NULL,
+    A0Name2 varchar(255) NULL,
+    A0Zusatz varchar(255) NULL,
+    A0Strasse varchar(255) NULL,
+    A0PLZ varchar(255) NULL,
+    A0Ort varchar(255) NULL,
     PRIMARY KEY (Mandant, BelID)
 )
 GO
@@ -875,6 +890,8 @@ CREATE TABLE ELBELOREKBelegePositionen (
     USER_ZubehoerTextRTF varchar(255) NULL,
     USER_ZusatzKostenGesamtEW decimal(19,6) NULL,
     USER_GesamtpreisInternEwFibu decimal(19,6) NULL,
+    [Index] int NULL,
+    MengeBasiseinheit varchar(255) NULL,
     PRIMARY KEY (Mandant, BelPosID)
 )
 GO
@@ -895,6 +912,7 @@ CREATE TABLE ELBELOREKBelegarten (
     USER_ZusatzkostenWirkung smallint NULL,
     USER_UebernahmeZusatzkostenVorbeleg smallint NULL,
     USER_abaMdeIstVersandVK smallint NULL,
+    IstSammelbeleg smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
 )
@@ -904,6 +922,16 @@ CREATE TABLE KHKVKBelegeStuecklisten (
     BelID int NULL,
     BelPosStID int NOT NULL,
     VorPosStID int NULL,
+    Bezeichnung1 varchar(255) NULL,
+    Bezeichnung2 varchar(255) NULL,
+    MengeBasiseinheit varchar(255) NULL,
+    MengeBasisNKS smallint NULL,
+    Einzelpreis decimal(19,6) NULL,
+    Gesamtpreis decimal(19,6) NULL,
+    Preiseinheit int NULL,
+    Referenz int NULL,
+    Sortierung int NULL,
+    StuecklistenTyp smallint NULL,
     PRIMARY KEY (Mandant, BelPosStID)
 )
 GO
@@ -1373,6 +1401,8 @@ CREATE TABLE KHKIVBelege (
     Zaehldatum datetime NULL,
     IstVerbucht smallint NULL,
     ZaehllisteID int NOT NULL,
+    Erfassungsdatum datetime NULL,
+    Buchungsdatum datetime NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Jahr, Mandant, ZaehllisteID)
 )
@@ -1902,6 +1932,7 @@ CREATE TABLE ELBELOREKBelegePositionenLager (
     Menge decimal(21,8) NULL,
     MengeBasis decimal(21,8) NULL,
     LagerbuchungID int NULL,
+    BelPosStID int NULL,
     PRIMARY KEY (Mandant, BelPosID, PlatzID)
 )
 GO
@@ -2876,6 +2907,7 @@ CREATE TABLE KHKVKBelegePositionenChargen (
     Charge varchar(50) NOT NULL,
     Menge decimal(19,6) NULL,
     Einzelpreis decimal(19,6) NULL,
+    PlatzID int NULL,
     PRIMARY KEY (Mandant, BelPosID, BelPosStID, Charge)
 )
 GO
@@ -2886,6 +2918,7 @@ CREATE TABLE KHKEKBelegePositionenChargen (
     Charge varchar(50) NOT NULL,
     Menge decimal(19,6) NULL,
     Einzelpreis decimal(19,6) NULL,
+    PlatzID int NULL,
     PRIMARY KEY (Mandant, BelPosID, BelPosStID, Charge)
 )
 GO
@@ -3084,6 +3117,10 @@ CREATE TABLE ELBELORPpsRessourcenPositionen (
     AuspraegungID int NULL,
     Menge decimal(21,8) NULL,
     Fremdfertiger varchar(255) NULL,
+    BelPosID int NULL,
+    PosVariante varchar(255) NULL,
+    Materialteileart smallint NULL,
+    Auspraegungstyp smallint NULL,
     PRIMARY KEY (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position)
 )
 GO
@@ -3453,6 +3490,7 @@ CREATE TABLE ELBELORVKBelegePositionenLager (
     Menge decimal(21,8) NULL,
     MengeBasis decimal(21,8) NULL,
     LagerbuchungID int NULL,
+    BelPosStID int NULL,
     PRIMARY KEY (Mandant, BelPosID, PlatzID)
 )
 GO
@@ -3868,4 +3906,123 @@ CREATE TABLE ELBELORPpsSchichtmodelleIntervalle (
     Intervallende varchar(5) NULL,
     PRIMARY KEY (Mandant, Schichtmodellnummer, Intervallbeginn)
 )
+GO
+-- 086 Data/LagerbewegungenData.cs l.39, Helper/LagerbuchungHelper.cs l.25; 078 Helpers/PpsRueckmeldungenHelper.cs l.97
+-- (RNZ-13, RNZ-19): the batches of a stock-place booking
+CREATE TABLE ELBELORLagerplatzbuchungenChargen (
+    Mandant smallint NOT NULL,
+    BuchungsID int NOT NULL,
+    Charge varchar(50) NOT NULL,
+    Menge decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, BuchungsID, Charge)
+)
+GO
+-- 086 Data/ChargenMhdProtokollData.cs l.33/35 (RNZ-20, macro ChargeVerfallsdatumAendern): the log of expiry-date changes
+CREATE TABLE dalnoViaMHDProtokoll (
+    Mandant smallint NOT NULL,
+    AenderungsID int NOT NULL,
+    Artikelnummer varchar(255) NULL,
+    AuspraegungID int NULL,
+    Charge varchar(50) NULL,
+    Kommentar varchar(max) NULL,
+    Bearbeiter varchar(128) NULL,
+    PRIMARY KEY (Mandant, AenderungsID)
+)
+GO
+-- 088 Data/PpsFaBelegeData.cs l.35, Data/PpsRessourcenData.cs l.39 (RNZ-24); 063 MenuEtikettendruckManager.cs l.703/720
+-- (Sortierung1/2): the values of an article variant
+CREATE TABLE ELBELORVariantenAuspraegungen (
+    Mandant smallint NOT NULL,
+    AuspraegungID int NOT NULL,
+    Auspraegung1 varchar(255) NULL,
+    Auspraegung2 varchar(255) NULL,
+    Sortierung1 int NULL,
+    Sortierung2 int NULL,
+    PRIMARY KEY (Mandant, AuspraegungID)
+)
+GO
+-- 108 DataAccess/BelegZuordnung/BelegZuordnungPpsData.cs l.281/294 (ZK-07): the kinds of demand causers
+CREATE TABLE ELBELORBedarfverursachertypen (
+    VerursacherTyp smallint NOT NULL,
+    Bezeichnung varchar(255) NULL,
+    PRIMARY KEY (VerursacherTyp)
+)
+GO
+-- 015 InventurHelper.vb l.466 (VMDE-07, article count list with a value limit): the valuation rates (ELBELORArtikel.Bewertungssatz)
+CREATE TABLE ELBELORBewertungssaetze (
+    Mandant smallint NOT NULL,
+    Kennung varchar(255) NOT NULL,
+    Prozentsatz decimal(19,6) NULL,
+    PRIMARY KEY (Mandant, Kennung)
+)
+GO
+-- 015 SqlMdeBelegConverter.vb l.152 (VMDE-01, release of a subcontracting FA to purchasing), 030 Helper/BelegHelper.cs l.469:
+-- the purchase orders of subcontracted production orders
+CREATE TABLE ELBELORPpsFfBestellmengen (
+    Mandant smallint NOT NULL,
+    VorID int NULL,
+    VorPosID int NOT NULL,
+    BelIDFA int NOT NULL,
+    BelIdBestellung int NULL,
+    BelPosIdBestellung int NULL,
+    Ressourcenartikel varchar(255) NULL,
+    RessAuspraegungId int NULL,
+    PRIMARY KEY (Mandant, VorPosID, BelIDFA)
+)
+GO
+-- 030 Helper/BelegHelper.cs l.1920 (CORE-20, transform of a sales document of a project): the projects' invoice status
+CREATE TABLE ELBELORProjekte (
+    Mandant smallint NOT NULL,
+    Projektnummer varchar(255) NOT NULL,
+    StatusRechnung smallint NULL,
+    PRIMARY KEY (Mandant, Projektnummer)
+)
+GO
+-- 056 Data/TextbausteineData.cs l.160 (EKL-01, mail of an account-article rule): the placeholders of a text-block class
+CREATE TABLE ELBELORTextbausteinePlatzhalter (
+    Klasse smallint NOT NULL,
+    Platzhalter varchar(255) NOT NULL,
+    Wert varchar(255) NULL,
+    PRIMARY KEY (Klasse, Platzhalter)
+)
+GO
+-- 015 MdeBuildAbfBelege.8.vb l.353/466, MdeBuildAbfBelege.9.vb l.71, MdeBuildAbf.8.vb l.42, AbfBelegData.vb l.35 (VMDE-03,
+-- surcharges of the process / of the source document): the surcharge types
+CREATE TABLE ELBELORZuschlagsarten (
+    Mandant smallint NOT NULL,
+    ZuschlagID int NOT NULL,
+    Zuschlagsart varchar(255) NULL,
+    PRIMARY KEY (Mandant, ZuschlagID)
+)
+GO
+-- 015 AbfBelegData.vb l.22 (via BelegeTable)/l.129, MdeBuildAbfBelege.9.vb l.28 (VMDE-03): the surcharges of a sales document
+CREATE TABLE KHKVKBelegeZuschlaege (
+    Mandant smallint NOT NULL,
+    BelID int NOT NULL,
+    ZuschlagID int NOT NULL,
+    Zuschlag decimal(19,6) NULL,
+    ZuschlagIntern decimal(19,6) NULL,
+    AbWert decimal(19,6) NULL,
+    Steuercode smallint NULL,
+    Steuerbetrag decimal(19,6) NULL,
+    VorPosID int NULL,
+    Sortierung smallint NULL,
+    Erloescode smallint NULL,
+    Sachkonto varchar(255) NULL,
+    Steuerklasse smallint NULL,
+    Steuerperiode int NULL,
+    PRIMARY KEY (Mandant, BelID, ZuschlagID)
+)
+GO
+-- 056 Data/GelangensbestaetigungData.cs l.98/102 (EKL-05 with serial numbers): the serial numbers of sales document positions
+CREATE TABLE KHKVKBelegePositionenSerienNr (
+    Mandant smallint NOT NULL,
+    BelPosID int NOT NULL,
+    Seriennummer varchar(50) NOT NULL,
+    PRIMARY KEY (Mandant, BelPosID, Seriennummer)
+)
+GO
+-- 086 Data/AbfBelegeData.cs l.196/298/426 (RNZ-13 deep load: purchase and sales references of a batch): the stock places of
+-- the sales positions, as KHKEKBelegePositionenLager; a kit part's places carry its BelPosStID (0: the position itself)
+CREATE VIEW KHKVKBelegePositionenLager AS SELECT * FROM ELBELORVKBelegePositionenLager
 GO

@@ -546,7 +546,7 @@ namespace RenlarexHost
                 return b;
             }
             var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0]
-                          : typeof(IList).IsAssignableFrom(t) && t.BaseType?.IsGenericType == true ? t.BaseType.GetGenericArguments()[0] : null;
+                          : typeof(IList).IsAssignableFrom(t) && t.BaseType?.IsGenericType == true && t != typeof(NamedParameters) ? t.BaseType.GetGenericArguments()[0] : null;
             if (element != null)
             {
                 // a list: a,b,c (array, List<T>, HashSet<T>)

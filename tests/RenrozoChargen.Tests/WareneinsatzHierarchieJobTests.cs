@@ -91,7 +91,7 @@ namespace RenrozoChargen.Tests
         }
 
         // RNZ-13: the deep load of K-100/C1 holds its material batches (In) and the batch made from it (Out), one level each.
-        [Fact(Skip = "needs the ERP table ELBELORLagerplatzbuchungenChargen (handoff sql-/erp47-ErpSchema.sql) in ErpSchema.sql")]
+        [Fact]
         public void GetChargeMainContainer_DeepMitWareneinsatz()
         {
             using (var man = OpenChain())
