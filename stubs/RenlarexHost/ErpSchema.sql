@@ -60,6 +60,193 @@ CREATE TABLE USysClassFields (
     PRIMARY KEY (Class, Field)
 )
 GO
+-- The user fields of the add-on that its code reads, as it registers them when it is set up (USysClassFields; the columns
+-- are in the CREATE TABLEs of this file, those of the serial numbers in 109's abaSeriennummern).
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Charge', 'USER_EK', 5, 'EK', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenArbeitsplatz', 5, 'KostenArbeitsplatz', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenArbeitsplatzGesamt', 5, 'KostenArbeitsplatzGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenArbeitsplatzLohn', 5, 'KostenArbeitsplatzLohn', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenArbeitsplatzLohnGesamt', 5, 'KostenArbeitsplatzLohnGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenMaterial', 5, 'KostenMaterial', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenMaterialGesamt', 5, 'KostenMaterialGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenKosten', 5, 'KostenKosten', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenKostenGesamt', 5, 'KostenKostenGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenFremdfertigung', 5, 'KostenFremdfertigung', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenFremdfertigungGesamt', 5, 'KostenFremdfertigungGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenStillStand', 5, 'KostenStillStand', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenStillStandGesamt', 5, 'KostenStillStandGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenStillStandLohn', 5, 'KostenStillStandLohn', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenStillStandLohnGesamt', 5, 'KostenStillStandLohnGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenVerschnitt', 5, 'KostenVerschnitt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenVerschnittGesamt', 5, 'KostenVerschnittGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenWerkzeug', 5, 'KostenWerkzeug', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenWerkzeugGesamt', 5, 'KostenWerkzeugGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenGesamt', 5, 'KostenGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Fertigungsmenge', 5, 'Fertigungsmenge', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_ArbeitsplatzAnzahlStunden', 5, 'ArbeitsplatzAnzahlStunden', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_ArbeitsplatzAnzahlStundenGesamt', 5, 'ArbeitsplatzAnzahlStundenGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_StillstandAnzahlStunden', 5, 'StillstandAnzahlStunden', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_StillstandAnzahlStundenGesamt', 5, 'StillstandAnzahlStundenGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_PreisLager', 5, 'PreisLager', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_PreisVK', 5, 'PreisVK', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_PreisEK', 5, 'PreisEK', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_PreisDifferenz', 5, 'PreisDifferenz', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Zusatzkosten', 5, 'Zusatzkosten', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_ZusatzkostenGesamt', 5, 'ZusatzkostenGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenManuell', 5, 'KostenManuell', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_KostenManuellGesamt', 5, 'KostenManuellGesamt', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_IstKostenGeaendert', 1, 'IstKostenGeaendert', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_IstKostenManuell', 1, 'IstKostenManuell', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_FaBelID', 4, 'FaBelID', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_ErstelltDatum', 8, 'ErstelltDatum', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_ChargeExtern', 10, 'ChargeExtern', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_ChargeExternBemerkung', 10, 'ChargeExternBemerkung', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Freigabedatum', 8, 'Freigabedatum', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_FreigegebenVon', 10, 'FreigegebenVon', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_IstFreigegeben', 3, 'IstFreigegeben', 2, -1, 0, 0, 0),
+    ('Charge', 'USER_IstInaktiv', 1, 'IstInaktiv', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Kostenstelle', 10, 'Kostenstelle', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Kostentraeger', 10, 'Kostentraeger', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_MaschinenNr', 10, 'MaschinenNr', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Probenpalette', 10, 'Probenpalette', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_SchichtID', 4, 'SchichtID', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Schichtnummer', 4, 'Schichtnummer', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_Sperrgrund', 3, 'Sperrgrund', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_AuslieferterminHersteller', 8, 'AuslieferterminHersteller', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_AuslieferterminVerkaufsstelle', 8, 'AuslieferterminVerkaufsstelle', 255, -1, 0, 0, 0),
+    ('Charge', 'USER_AuslieferterminZentrallager', 8, 'AuslieferterminZentrallager', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('VKBelegart', 'USER_ChargenpreisModus', 3, 'ChargenpreisModus', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ChargenpreisBasisBelegart', 10, 'ChargenpreisBasisBelegart', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitEtikettierung', 1, 'MitEtikettierung', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('EKBelegart', 'USER_MitEtikettierung', 1, 'MitEtikettierung', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Lagerbewegungsart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Kontokorrent', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_CharAnaLiefBewertung', 10, 'CharAnaLiefBewertung', 1, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_CharAnaLiefBewertungAbDatum', 8, 'CharAnaLiefBewertungAbDatum', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_MitReservierung', 1, 'MitReservierung', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Artikel', 'USER_PpsMaLagerplatzSetzen', 1, 'PpsMaLagerplatzSetzen', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettName', 10, 'PalettenetikettName', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettDrucker', 10, 'PalettenetikettDrucker', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettAnzahl', 4, 'PalettenetikettAnzahl', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettName2', 10, 'PalettenetikettName2', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettDrucker2', 10, 'PalettenetikettDrucker2', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettAnzahl2', 4, 'PalettenetikettAnzahl2', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettNameVk', 10, 'PalettenetikettNameVk', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettDruckerVk', 10, 'PalettenetikettDruckerVk', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PalettenetikettAnzahlVk', 4, 'PalettenetikettAnzahlVk', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VaterpalettenEtikettBericht', 10, 'VaterpalettenEtikettBericht', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VaterpalettenEtikettDrucker', 10, 'VaterpalettenEtikettDrucker', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VaterpalettenEtikettAnzahl', 4, 'VaterpalettenEtikettAnzahl', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VaterpalettenEtikettLadungstraeger', 10, 'VaterpalettenEtikettLadungstraeger', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_EANPalette', 10, 'EANPalette', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_EANUnterVP', 10, 'EANUnterVP', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_EANHandelseinheit', 10, 'EANHandelseinheit', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_NVENummernkreis', 10, 'NVENummernkreis', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VPVKUmrechnung', 5, 'VPVKUmrechnung', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_UmrechnungPaletteVerbraucherVP', 5, 'UmrechnungPaletteVerbraucherVP', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_CUinVKME', 5, 'CUinVKME', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_UmrechnungHandelseinheit', 5, 'UmrechnungHandelseinheit', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_UmrechnungVerbrauchereinheit', 5, 'UmrechnungVerbrauchereinheit', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MengeartHandelseinheit', 3, 'MengeartHandelseinheit', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MengeartVerbrauchereinheit', 3, 'MengeartVerbrauchereinheit', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerbraucherEinheitME', 10, 'VerbraucherEinheitME', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PaletteMengeIstAenderbar', 1, 'PaletteMengeIstAenderbar', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_StckLage', 3, 'StckLage', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_Lagen', 3, 'Lagen', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_LageHoehe', 5, 'LageHoehe', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ChargennummerRegel', 4, 'ChargennummerRegel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ChargenSonderregel', 10, 'ChargenSonderregel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ChargennummerPraefix', 10, 'ChargennummerPraefix', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ChargennummerSuffix', 10, 'ChargennummerSuffix', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ChargeSofortFreigeben', 1, 'ChargeSofortFreigeben', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDSonderregel', 10, 'MHDSonderregel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstChargeOhneMHD', 1, 'IstChargeOhneMHD', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDVorlage', 8, 'MHDVorlage', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDME', 10, 'MHDME', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHD', 4, 'MHD', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDMax', 4, 'MHDMax', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDaufWochentag', 3, 'MHDaufWochentag', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDaufTagImMonat', 3, 'MHDaufTagImMonat', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerRegel', 4, 'SeriennummerRegel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerSonderregel', 10, 'SeriennummerSonderregel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerPraefix', 10, 'SeriennummerPraefix', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerSuffix', 10, 'SeriennummerSuffix', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerSofortFreigeben', 1, 'SeriennummerSofortFreigeben', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstSeriennummerOhneMHD', 1, 'IstSeriennummerOhneMHD', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDVorlage', 8, 'SeriennummerMHDVorlage', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDME', 10, 'SeriennummerMHDME', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHD', 4, 'SeriennummerMHD', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDMax', 4, 'SeriennummerMHDMax', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDaufWochentag', 3, 'SeriennummerMHDaufWochentag', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDaufTagImMonat', 3, 'SeriennummerMHDaufTagImMonat', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDSonderregel', 10, 'SeriennummerMHDSonderregel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MitReservierungVK', 1, 'MitReservierungVK', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ChargennummerManuelleEingabe', 4, 'ChargennummerManuelleEingabe', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstExterneChargeNotwendig', 1, 'IstExterneChargeNotwendig', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MHDManuelleEingabe', 3, 'MHDManuelleEingabe', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerManuelleEingabe', 3, 'SeriennummerManuelleEingabe', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_SeriennummerMHDManuelleEingabe', 3, 'SeriennummerMHDManuelleEingabe', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstPalettenArtikel', 3, 'IstPalettenArtikel', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('ArtikelVarianten', 'USER_GewichtBasisNetto', 5, 'GewichtBasisNetto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtBasisBrutto', 5, 'GewichtBasisBrutto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtLMENetto', 5, 'GewichtLMENetto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtLMEBrutto', 5, 'GewichtLMEBrutto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtVKNetto', 5, 'GewichtVKNetto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtVKBrutto', 5, 'GewichtVKBrutto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtVPNetto', 5, 'GewichtVPNetto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_GewichtVPBrutto', 5, 'GewichtVPBrutto', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Seriennummer', 'USER_ErstelltDatum', 8, 'ErstelltDatum', 8, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_SerienNrExtern', 10, 'SerienNrExtern', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_SerienNrExternBemerkung', 10, 'SerienNrExternBemerkung', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_Freigabedatum', 8, 'Freigabedatum', 8, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_FreigegebenVon', 10, 'FreigegebenVon', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_IstFreigegeben', 1, 'IstFreigegeben', 2, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_IstInaktiv', 1, 'IstInaktiv', 2, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_Kostenstelle', 10, 'Kostenstelle', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_Kostentraeger', 10, 'Kostentraeger', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_MaschinenNr', 10, 'MaschinenNr', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_Probenpalette', 10, 'Probenpalette', 255, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_SchichtID', 4, 'SchichtID', 4, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_Schichtnummer', 4, 'Schichtnummer', 2, -1, 0, 0, 0),
+    ('Seriennummer', 'USER_Sperrgrund', 3, 'Sperrgrund', 2, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('EKBelege', 'USER_CharAnaLiefBewertungIgnore', 1, 'CharAnaLiefBewertungIgnore', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('PpsFaBelege', 'USER_ChargePalVorlage', 10, 'ChargePalVorlage', 255, -1, 0, 0, 0),
+    ('PpsFaBelege', 'USER_StatusVEEtikettierung', 3, 'StatusVEEtikettierung', 255, -1, 0, 0, 0),
+    ('PpsFaBelege', 'USER_ArbeitsplatzVEEtikettierung', 10, 'ArbeitsplatzVEEtikettierung', 255, -1, 0, 0, 0),
+    ('PpsFaBelege', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0),
+    ('PpsFaBelege', 'USER_FALetztesMHD', 8, 'FALetztesMHD', 255, -1, 0, 0, 0),
+    ('PpsFaBelege', 'USER_MengeHandelseinheitVEEtikettierung', 5, 'MengeHandelseinheitVEEtikettierung', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('PpsFaBelegePositionen', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('PpsArbeitsplaetze', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0)
+GO
 CREATE TABLE USysPrinters (
     Bericht varchar(255) NOT NULL,
     Mandant smallint NOT NULL,

@@ -19,7 +19,7 @@ namespace Chargenkosten.Tests
             var db = Path.Combine(Path.GetTempPath(), "chk-bestand-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(db, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql", "chk-bestand-seed.sql" }.Select(f => Path.Combine(data, f)));
+            HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-seed.sql", "chk-bestand-seed.sql" }.Select(f => Path.Combine(data, f)));
             GarritixDefinitionManager.Clear();
             var plugin = typeof(belnetor.Sage100.Wawi.Chargenkosten.RealTimeData.Macros.CalculateChargenkosten).Assembly.Location;
             Assert.Equal(0, Program.Main(new[] { "--db", db, "--plugin", plugin, "macro", "CalculateChargenkosten", "EinkaufKalkulation=true",

@@ -31,7 +31,7 @@ namespace Chargenkosten.Tests
             var file = Path.Combine(Path.GetTempPath(), "chk-template-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql" }.Select(f => Path.Combine(data, f)));
+            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-seed.sql" }.Select(f => Path.Combine(data, f)));
             return file;
         });
 

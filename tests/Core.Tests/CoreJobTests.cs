@@ -171,7 +171,6 @@ namespace Core.Tests
             using (var man = CoreDatabase.Open())
             {
                 var conn = man.MainDevice.RealConnection();
-                conn.Execute("insert into USysClassFields (Class, Field, Type) values ('Charge', 'USER_IstFreigegeben', 4)");
                 var charge = ChargeData.GetCharge(conn, null, 1, "A-100", 0, "CH-1");
                 Assert.Equal(new DateTime(2027, 6, 30), charge.Verfallsdatum);
                 Assert.True(charge.UserDefinedFields.Contains("USER_IstFreigegeben"));

@@ -108,12 +108,12 @@ namespace Etikettierung.Tests
             Assert.Equal(2, EtiDatabase.Count(man, "SELECT COUNT(*) FROM abaArtikelEtikettenBerichtDrucker WHERE Faktor = 5 AND FaktorVK = 3"));
         }
 
-        // ETI-17: the basic settings read the label flags of the document and movement types (eti-userfields.sql) and
+        // ETI-17: the basic settings read the label flags of the document and movement types (ErpSchema.sql) and
         // write them back.
         [Fact]
         public void BasicSettingsReadAndWriteTheLabelFlagsOfDocumentAndMovementTypes()
         {
-            var man = EtiDatabase.Open("eti-seed.sql", "eti-userfields.sql", "eti-grundlagen.sql");
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-grundlagen.sql");
             var manager = new belnetor.Sage100.Wawi.Etikettierung.RealTimeData.GrundlagenManager(man);
             var item = manager.GetItem();
             Assert.Equal(new[] { "EBE:0:0:0", "EWE:-1:-1:0" }, item.BelegartenEK.Select(b => b.Kennzeichen + ":" + b.MitEtikettierung + ":" + b.MitEtikettierungRFID + ":" + b.MitPostetikett).OrderBy(x => x).ToArray());

@@ -10,10 +10,10 @@ using Xunit;
 namespace Etikettierung.Tests
 {
     /// <summary>The label screens' jobs of 063 (menu, document entry, stock, production, address, report rows) through the
-    /// macro and business-process calls the host makes, on data/eti-seed.sql, data/eti-userfields.sql and data/eti-rtd.sql.</summary>
+    /// macro and business-process calls the host makes, on data/eti-seed.sql and data/eti-rtd.sql.</summary>
     public class EtikettierungScreenJobTests
     {
-        private static Mandant Open() => EtiDatabase.Open("eti-seed.sql", "eti-userfields.sql", "eti-rtd.sql");
+        private static Mandant Open() => EtiDatabase.Open("eti-seed.sql", "eti-rtd.sql");
 
         private static NamedParameters Run(MacroProcessBase macro, Mandant man, out bool cancel, out string message, params string[] nameValues)
         {
@@ -90,7 +90,7 @@ namespace Etikettierung.Tests
         [Fact]
         public void MenuLagerbestandDrucken_FillsStockRows()
         {
-            var man = EtiDatabase.Open("eti-seed.sql", "eti-userfields.sql", "eti-rtd.sql", "eti-lager.sql");
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-rtd.sql", "eti-lager.sql");
             NamedParameters Args(string bestand) => new NamedParameters { new NamedParameter("ConnId", "7"), new NamedParameter("ArtikelnummerVon", "E-100"),
                 new NamedParameter("ArtikelnummerBis", "E-999"), new NamedParameter("Lagerbestand", bestand), new NamedParameter("ModeChargeSerienNr", "0"),
                 new NamedParameter("AlleMarkieren", "0"), new NamedParameter("ArtikelgruppeVon", ""), new NamedParameter("ArtikelgruppeBis", ""),

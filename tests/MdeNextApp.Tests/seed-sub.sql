@@ -1,29 +1,6 @@
 -- Test data of the batch, serial-number, pallet, colli and load-carrier captures (tests/MdeNextApp.Tests/ChargeJobTests.cs).
 -- Document types SUB* are in no tile group and not assigned to mde1 (the document-type list stays as it is); the tests start them by their Kennzeichen.
 -- Quantities saved by these tests avoid 3 and 7, which the stock-movement tests look for.
--- The article user fields of the batch and serial-number steps (ChargenConfig, ChargenHelper, serial numbers), as the ERP defines them.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_ChargennummerRegel', 4, 'ChargennummerRegel', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstExterneChargeNotwendig', 1, 'IstExterneChargeNotwendig', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstChargeOhneMHD', 1, 'IstChargeOhneMHD', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDManuelleEingabe', 3, 'MHDManuelleEingabe', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDME', 10, 'MHDME', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHD', 4, 'MHD', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MHDVorlage', 8, 'MHDVorlage', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_ChargennummerManuelleEingabe', 3, 'ChargennummerManuelleEingabe', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerRegel', 4, 'SeriennummerRegel', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerManuelleEingabe', 3, 'SeriennummerManuelleEingabe', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_SeriennummerMHDManuelleEingabe', 3, 'SeriennummerMHDManuelleEingabe', 255, -1, 0, 0, 0)
-GO
 -- Bin SUB-01 (PlatzID 901) in the main warehouse HL.
 INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, Platzbezeichnung, IstGesperrt) VALUES (901, 1, 'HL', 'SUB-01', 'Sub 01', 0)
 GO

@@ -24,7 +24,7 @@ namespace Pps.Tests
         [Fact]
         public void FertigungsauftragEntnahmeLagerplatz_SetsTheMaterialPlace()
         {
-            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql", "pps-userfields.sql");
+            var db = TestHost.NewFile("vpps10.sql", "pps-seed.sql");
             using (var man = TestHost.Open(db))
             {
                 man.MainDevice.Execute("UPDATE ELBELORArtikel SET USER_PpsMaLagerplatzSetzen = -1 WHERE Mandant = 1 AND Artikelnummer = 'M-200'");

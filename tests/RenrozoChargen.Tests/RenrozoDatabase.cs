@@ -12,12 +12,12 @@ using Xunit;
 
 namespace RenrozoChargen.Tests
 {
-    /// <summary>Company 1 with the schema and the RENROZO seeds (data\rnz-userfields.sql, rnz-seed.sql, then this
+    /// <summary>Company 1 with the schema and the RENROZO seeds (data\rnz-seed.sql, then this
     /// project's own seeds), made once and copied for each test; opened with 029's company handler (Dapper writes true
     /// as -1).</summary>
     public static class RenrozoDatabase
     {
-        private static readonly string[] Seeds = { "rnz-userfields.sql", "rnz-seed.sql", "rnzc-seed.sql", "rnzc-analysen-seed.sql" };
+        private static readonly string[] Seeds = { "rnz-seed.sql", "rnzc-seed.sql", "rnzc-analysen-seed.sql" };
 
         private static readonly Lazy<string> Template = new Lazy<string>(() =>
         {

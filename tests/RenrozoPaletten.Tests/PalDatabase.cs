@@ -18,7 +18,7 @@ namespace RenrozoPaletten.Tests
             var file = Path.Combine(Path.GetTempPath(), "pal-template-" + Guid.NewGuid().ToString("N") + ".db");
             Failed = HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             var dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(file, new[] { "rnz-userfields.sql", "rnz-seed.sql", "pal-userfields.sql", "pal-seed.sql", "eti-userfields.sql", "rtd-seed.sql" }.Select(f => Path.Combine(dir, f)));
+            HostSession.Seed(file, new[] { "rnz-seed.sql", "pal-seed.sql", "rtd-seed.sql" }.Select(f => Path.Combine(dir, f)));
             return file;
         });
 

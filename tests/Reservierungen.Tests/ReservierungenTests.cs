@@ -106,12 +106,12 @@ namespace Reservierungen.Tests
         }
 
         // RES-06: document types that reserve per customer, per article or per both ask the customer's and the article's
-        // user fields (res-userfields.sql) through the host runner.
+        // user fields through the host runner.
         [Fact]
         public void MacroGetBelegartReservierungModus_PerCustomerAndArticle()
         {
             var db = NewDatabase();
-            HostSession.Seed(db, new[] { "res-userfields.sql", "res-modus-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
+            HostSession.Seed(db, new[] { "res-modus-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
             var output = new StringWriter();
             var stdout = Console.Out;
             Console.SetOut(output);

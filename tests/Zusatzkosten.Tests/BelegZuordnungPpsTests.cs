@@ -25,7 +25,7 @@ namespace Zusatzkosten.Tests
             var db = Path.Combine(Path.GetTempPath(), "zk-pps-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(db, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql", "zk-pps-seed.sql" }.Select(f => Path.Combine(data, f)));
+            HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql", "zk-pps-seed.sql" }.Select(f => Path.Combine(data, f)));
             Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsInsertFaBelegeToErfassung", "_FilterErfassungsID=5", "_FilterBelIDVon=6001", "_FilterBelIDBis=6001"));
             using (var man = HostSession.Open(db))
                 man.MainDevice.RealConnection.Execute("UPDATE ELBELORPpsFaBelege SET IstBeendet = -1 WHERE BelID = 6001");

@@ -30,7 +30,7 @@ namespace Zusatzkosten.Tests
             var file = Path.Combine(Path.GetTempPath(), "zk-template-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql" }.Select(f => Path.Combine(data, f)));
+            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql" }.Select(f => Path.Combine(data, f)));
             return file;
         });
 

@@ -19,7 +19,7 @@ namespace Zusatzkosten.Tests
             var file = Path.Combine(Path.GetTempPath(), "zk07-" + Guid.NewGuid().ToString("N") + ".db");
             HostSession.CreateDatabase(file, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
-            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-userfields.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql", "zk-07-fa.sql" }.Select(f => Path.Combine(data, f)));
+            HostSession.Seed(file, new[] { "telrirel-seed.sql", "chk-seed.sql", "zk-userfields.sql", "zk-seed.sql", "zk-07-fa.sql" }.Select(f => Path.Combine(data, f)));
             var plugin = typeof(belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung.BelegZuordnungPpsInsertFaBelegeToErfassung).Assembly.Location;
             try
             {

@@ -13,7 +13,7 @@ GO
 INSERT INTO dalnoViaKosten (Mandant, Artikelnummer, AuspraegungID, Charge, Kostenart, Bezeichnung, Betrag, IstManuell, Zuordnungsart, Datum)
 VALUES (1, 'A-100', 0, 'CH-1', 'PRUEF', 'Laborprüfung', 12.5, -1, 2, '2026-12-16')
 GO
--- the batches of A-100 with their cost prices (user fields: chk-userfields.sql): CH-1 3.00 (sales cost price 3.20), CH-2 5.00 (5.40)
+-- the batches of A-100 with their cost prices (user fields: ErpSchema.sql): CH-1 3.00 (sales cost price 3.20), CH-2 5.00 (5.40)
 INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, USER_EK, USER_PreisEK, USER_PreisVK, USER_PreisLager) VALUES (1, 'A-100', 0, 'CH-1', 3, 3, 3.2, 3), (1, 'A-100', 0, 'CH-2', 5, 5, 5.4, 5)
 GO
 -- company properties of the batch costs: sales gross margin and PPS prices calculated in full (-1)

@@ -1,4 +1,4 @@
--- ETI-17 (on top of eti-seed.sql and eti-userfields.sql): purchase and sales document types with their label flags, RFID
+-- ETI-17 (on top of eti-seed.sql): purchase and sales document types with their label flags, RFID
 -- labels for the movement type ZU
 INSERT INTO ELBELOREKBelegarten (Kennzeichen, Bezeichnung, USER_MitEtikettierung, USER_MitEtikettierungRFID, USER_MitPostetikett) VALUES ('EWE', 'Wareneingang', -1, -1, 0), ('EBE', 'Bestellung', 0, 0, 0)
 GO

@@ -1,4 +1,4 @@
--- Labels of 063's screens (ETI-09 … ETI-13, on top of eti-seed.sql and eti-userfields.sql): the delivery note VLS prints
+-- Labels of 063's screens (ETI-09 … ETI-13, on top of eti-seed.sql): the delivery note VLS prints
 -- article and postal labels (document type user fields), customer D-100 wants postal labels, D-200 not; in sales the label
 -- count may be changed (250200307) and is printed without asking (250200310); E-100 is batch-required (2), E-200
 -- serial-required (2).

@@ -1,7 +1,7 @@
 -- Seed for 015's MDE jobs (VMDE-01 … VMDE-12): customer D10001, supplier L10001, article A-100 with 20 pieces on
 -- place 11 of the main store HL, the ERP document types the MDE document types post into, one MDE document type
 -- per build engine (Command names the engine) and one captured MDE document of device VMDE for each. Loaded after
--- pal-userfields.sql, pps-fa-seed.sql (production order FA 1001) and rnz-userfields.sql.
+-- pps-fa-seed.sql (production order FA 1001).
 -- Runs on every start of the host runner: each block first removes its rows.
 DELETE FROM ELBELORKontokorrent WHERE Mandant = 1 AND Kto IN ('D10001', 'L10001')
 GO

@@ -1,8 +1,4 @@
 -- Company data for 138/162 batch and serial records (VRNZ-16, VRNZ-17): user fields of the classes Charge and Seriennummer.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_IstFreigegeben', 3, 'IstFreigegeben', 2, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_ChargeExtern', 10, 'ChargeExtern', 255, -1, 0, 0, 0)
-GO
 ALTER TABLE abaSeriennummern ADD USER_Bemerkung varchar(255) NULL
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Bemerkung', 10, 'Bemerkung', 255, -1, 0, 0, 0)

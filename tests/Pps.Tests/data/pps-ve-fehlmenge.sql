@@ -1,9 +1,8 @@
--- PPS-08 short lines (084/085), on top of pps-ve-seed.sql: P-100's user field is defined (so the code sees the pallet
--- article), the finished goods are received with the total completion (59012 = 2) on the order's place PR-01, and the
+-- PPS-08 short lines (084/085), on top of pps-ve-seed.sql: P-100 is a pallet
+-- article, the finished goods are received with the total completion (59012 = 2) on the order's place PR-01, and the
 -- order's 14 pieces are made, of which pallet 7001 holds 9. Order 1001 (structure 77) makes the sub-assembly FA 1003,
 -- 12 x P-200 (a pallet article too) for PR-02, where no pallet stands; sub-assemblies are completed with the order's
 -- share (59013 = 2).
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstPalettenArtikel', 2, 'IstPalettenArtikel', 255, -1, 0, 0, 0);
 DELETE FROM ELBELORMandanten WHERE Mandant = 1 AND Eigenschaft IN (59012, 59013);
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 59012, 0, '*', '2'), (1, 59013, 0, '*', '2');
 UPDATE ELBELORPpsFaBelege SET StrukturID = 77, Sollmenge = 14, Fertigungmenge = 14, Istmenge = 14 WHERE Mandant = 1 AND BelID = 1001;

@@ -1,4 +1,4 @@
--- Company 1 for the pallet jobs (026). Load after rnz-userfields.sql and rnz-seed.sql.
+-- Company 1 for the pallet jobs (026). Load after rnz-seed.sql.
 -- Plant number (GLN) 4012345, SSCC reserve digit 3, pallet id format 8 digits, release status for new pallets: released (3).
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203920, 0, 1, 'Betriebsnummer', '4012345', '*')
 GO

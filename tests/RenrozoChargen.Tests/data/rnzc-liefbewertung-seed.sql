@@ -1,4 +1,4 @@
--- Supplier rating by batch analyses (RNZ-15). Load after rnz-userfields.sql, rnz-seed.sql and rnzc-seed.sql.
+-- Supplier rating by batch analyses (RNZ-15). Load after rnz-seed.sql and rnzc-seed.sql.
 -- Two raw-milk suppliers, L-710 and L-720, each with two goods receipts of M-10 in December 2026.
 INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Gruppe, IstGesperrt, Aktiv) VALUES ('L-710', 'K', 1, 'Molkerei Alpen', 'MILCH', 0, -1)
 GO

@@ -1,7 +1,5 @@
 -- RNZ-41 (096 stock-posting proxy): K-100 is a shipping-unit article; stock booking 501 (receipt of 40 K-100 on bin 1)
 -- holds pallet 340123450000001014 (pal-seed.sql) with its position of 40 in batch C1.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) SELECT 'Artikel', 'USER_IstPalettenArtikel', 2, 'IstPalettenArtikel', 255, -1, 0, 0, 0 WHERE NOT EXISTS (SELECT 1 FROM USysClassFields WHERE Class = 'Artikel' AND Field = 'USER_IstPalettenArtikel')
-GO
 UPDATE ELBELORArtikel SET USER_IstPalettenArtikel = -1 WHERE Mandant = 1 AND Artikelnummer = 'K-100'
 GO
 INSERT INTO ELBELORLagerplatzbuchungen (Mandant, BuchungsID, Job, Bewegungsart, Bestandswirkung, Artikelnummer, AuspraegungID, HerkunftsLPKennung, ZielLPKennung, MengeLager, MengeBasis, Bewegungsdatum, Jahr, Benutzer) VALUES (1, 501, 0, 'WE', 1, 'K-100', 0, 0, 1, 40, 40, '2026-12-18', 2026, 'sa')

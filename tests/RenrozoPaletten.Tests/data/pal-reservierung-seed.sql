@@ -6,7 +6,5 @@ GO
 INSERT INTO abaReservierungen (Mandant, Type, BelID, BelPosID, BelPosStID, PlatzID, VorPosID, Artikelnummer, AuspraegungID, MengeLager, MengeBasis, ReservierungWirkung, Charge, IstGeloescht, IstTemporaer, Versandeinheit, Belegjahr, StId)
 VALUES (1, 80, 5001, 0, 0, 1, 0, 'K-100', 0, 10, 10, -1, 'C1', 0, 0, 340123450000001014, 2026, 1)
 GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_IstPalettenArtikel', 2, 'IstPalettenArtikel', 255, -1, 0, 0, 0)
-GO
 UPDATE ELBELORArtikel SET USER_IstPalettenArtikel = -1 WHERE Mandant = 1 AND Artikelnummer = 'K-100'
 GO

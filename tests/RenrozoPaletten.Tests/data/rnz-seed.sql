@@ -1,4 +1,4 @@
--- Company 1 for the RENROZO batch and serial-number jobs (024, 025, 027). Load after rnz-userfields.sql.
+-- Company 1 for the RENROZO batch and serial-number jobs (024, 025, 027).
 -- Production variant (property 250203919): orders in ELBELORPpsFaBelege.
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203919, 0, 1, 'Variante Produktion', 'Bauknecht PPS', '*')
 GO

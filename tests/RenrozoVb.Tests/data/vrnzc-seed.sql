@@ -60,8 +60,6 @@ INSERT INTO ELBELORPpsRueckmeldungenChargen (Mandant, RueckmeldungID, Charge, Me
 GO
 UPDATE ELBELORArtikel SET USER_MHD = 10, USER_MHDME = 'd' WHERE Artikelnummer = 'CH-ART'
 GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Charge', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0)
-GO
 -- VRNZ-22: pallets 5001 (released, 3) and 5002 (locked, 1) hold batch B1 of CH-ART; pallet 5003 holds B2
 INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, FreigabeStatus) VALUES (1, 5001, 2026, 3)
 GO

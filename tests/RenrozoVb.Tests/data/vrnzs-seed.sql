@@ -1,26 +1,5 @@
 -- Company data for the VB serial numbers (141), VRNZ-18 ... 20: serial-managed article SN-ART (Nachweispflicht 1) with
 -- serial numbers SN1001 (machine M1, order 701) and SN1002 (machines M1,M2), both unchecked (2); SN1001 lies on pallet 5101.
--- The user fields of class Seriennummer (abaSeriennummern) the serial functions read and write.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_SchichtID', 4, 'SchichtID', 4, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Schichtnummer', 3, 'Schichtnummer', 2, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_FaBelID', 4, 'FaBelID', 4, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_MaschinenNr', 10, 'MaschinenNr', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_ErstelltDatum', 8, 'ErstelltDatum', 8, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_IstFreigegeben', 1, 'IstFreigegeben', 2, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Freigabedatum', 8, 'Freigabedatum', 8, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_FreigegebenVon', 10, 'FreigegebenVon', 255, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_IstInaktiv', 1, 'IstInaktiv', 2, -1, 0, 0, 0)
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Seriennummer', 'USER_Sperrgrund', 3, 'Sperrgrund', 2, -1, 0, 0, 0)
-GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Matchcode, Basismengeneinheit, DezimalstellenBasis, Lagermengeneinheit, DezimalstellenLager, UmrechnungsFaktorLME, Lagerfuehrung, Lagerplatzzuordnung, Nachweispflicht, PlatzID, Entnahmeverfahren, Aktiv, IstFertigungsartikel, USER_ProbenetikettDrucker) VALUES (1, 'SN-ART', 'Motor', 'MOTOR', 'Stk', 0, 'Stk', 0, 1, -1, -1, 1, 12, '', -1, -1, 'ZEBRA2')
 GO
 INSERT INTO abaSeriennummern (Mandant, Artikelnummer, AuspraegungId, Seriennummer, abaFreigabeStatus, USER_ErstelltDatum, USER_MaschinenNr, USER_FaBelID) VALUES (1, 'SN-ART', 0, 'SN1001', 2, '2026-12-17 08:00:00', 'M1', 701)

@@ -1,4 +1,4 @@
--- RES-06 (on top of res-seed.sql and res-userfields.sql): sales document types reserving per customer (2), per article
+-- RES-06 (on top of res-seed.sql): sales document types reserving per customer (2), per article
 -- (3), per article and customer (4); customer K-RES reserves, K-OHNE not; stock article L-RES reserves in sales, L-OHNE not.
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_ReservierungWirkung, USER_ReservierungModus, USER_ReservierungModusErfassung) VALUES ('VKU', 'Auftrag je Kunde', -1, 2, 1), ('VAR', 'Auftrag je Artikel', -1, 3, 1), ('VAK', 'Auftrag je Artikel und Kunde', -1, 4, 1)
 GO
