@@ -232,9 +232,9 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.BelegZuordnung
                         Int16 nachkommastellen = man.WaehrungsManager.GetEigenwaehrung().Nachkommastellen;
 
                         String whereFab = "ELBELORPpsFaBelege.Mandant=@Mandant";
-                        // Dapper expands a list parameter in IN into one parameter per element. An
+                        // Dapper expands a list parameter after IN (no parentheses) into one per element. An
                         // empty list gives an IN clause that matches no row.
-                        whereFab += " AND ELBELORPpsFaBelege.BelID IN (@BelIdList)";
+                        whereFab += " AND ELBELORPpsFaBelege.BelID IN @BelIdList";
 
                         String statement = GetSelectString();
 
