@@ -40,9 +40,16 @@ namespace belnetor.Sage100.Integration.Data
         public static IEnumerable<string> QueryString(this GenericDevice device, string sql, object param = null, bool buffered = true)
             => device.RealConnection().Query<string>(sql, param, device.RealTransaction(), buffered);
 
-        /// <summary>additionalParameters are added to the parameters taken from param (an entity's user-defined fields too).</summary>
+        /// <summary>additionalParameters are added to the parameters taken from param (an entity's user-defined fields too; those
+        /// registered for its class that it does not hold are NULL, as SqlBuilder's statements name them all).</summary>
         public static int Execute(this GenericDevice device, string sql, object param = null, Dictionary<string, object> additionalParameters = null, int? commandTimeout = null)
         {
+            if (param is UserDefinedFieldEntityBase entity)
+            {
+                var registered = UserDefinedFieldsProvider.GetUserDefinedFields(device.RealConnection(), device.RealTransaction(), entity.UserDefinedFieldsClassName).ToDictionary(f => f.Field, f => (object)null);
+                foreach (var p in additionalParameters ?? new Dictionary<string, object>()) registered[p.Key] = p.Value;
+                additionalParameters = registered;
+            }
             object parameters = additionalParameters == null && !(param is UserDefinedFieldEntityBase) ? param : param.GetDynamicParameters(additionalParameters);
             return device.RealConnection().Execute(sql, parameters, device.RealTransaction(), commandTimeout);
         }
