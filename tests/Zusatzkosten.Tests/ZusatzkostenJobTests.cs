@@ -97,8 +97,8 @@ namespace Zusatzkosten.Tests
             }
         }
 
-        // ZK-01 rules: recalculating sets the position's accounting total only on a document type with additional costs;
-        // a type without them (mode 0) is left as it is.
+        // ZK-01 rules: recalculating sets the position's accounting total and its share of the costs (24.00 + 6.00, totals
+        // entered by hand) only on a document type with additional costs; a type without them (mode 0) is left as it is.
         [Fact]
         public void BelegRecalculate_OnlyOnTypesWithCosts()
         {
@@ -108,6 +108,7 @@ namespace Zusatzkosten.Tests
                 Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
                 Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegRecalculate, beleg)));
                 Assert.Equal(12m, Convert.ToDecimal(beleg.Positionen.First().UserProperties["USER_GesamtpreisInternEwFibu"].Value));
+                Assert.Equal(30m, Convert.ToDecimal(beleg.Positionen.First().UserProperties["USER_ZusatzKostenGesamtEW"].Value));
             }
             var db = NewDatabase();
             using (var man = HostSession.Open(db))

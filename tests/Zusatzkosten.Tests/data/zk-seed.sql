@@ -16,8 +16,9 @@ GO
 INSERT INTO abaZusatzkostenArten (Mandant, Kostenart, Bezeichnung, Umlageverfahren, Preisfindung, Zuordnungsart, Prioritaet, MindestgewichtVE, Sachkonto, Gegenkonto, MitRueckstellung, ZusatzkostenBereichID, Aktiv)
 VALUES (1, 'FRACHT', 'Fracht', 1, 0, 0, 1, 0, '3800', '1600', 0, 1, -1), (1, 'ZOLL', 'Zoll', 1, 0, 0, 2, 0, '3850', '1600', 0, 1, -1)
 GO
--- the goods receipt's costs as 108 keeps them: totals, split by value, the cost types' accounts
-UPDATE abaEKBelegeZusatzkosten SET GesamtBetragEW = BetragEW, Betrag = BetragEW, Umlageverfahren = 1, Preisfindung = 0, Zuordnungsart = 0, Sachkonto = '3800', Gegenkonto = '1600', AenderungsNr = 0 WHERE Mandant = 1 AND BelID = 2
+-- the goods receipt's costs as 108 keeps them: totals entered by hand (no price finding: marked manual, or a recalculation
+-- clears them), split by value, the cost types' accounts
+UPDATE abaEKBelegeZusatzkosten SET GesamtBetragEW = BetragEW, IstGesamtBetragManuell = -1, Betrag = BetragEW, Umlageverfahren = 1, Preisfindung = 0, Zuordnungsart = 0, Sachkonto = '3800', Gegenkonto = '1600', AenderungsNr = 0 WHERE Mandant = 1 AND BelID = 2
 GO
 UPDATE abaEKBelegeZusatzkostenSplit SET SplitID = ID, AenderungsNr = 0 WHERE Mandant = 1 AND BelID = 2
 GO
