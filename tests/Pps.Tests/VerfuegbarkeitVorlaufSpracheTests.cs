@@ -41,6 +41,22 @@ namespace Pps.Tests
             }
         }
 
+        // VERF-06 by postcode: the document's delivery address in 80331 takes the 8* row's 2 lead days before the table's
+        // 3 for every postcode: Friday 2027-02-12 gives Wednesday 2027-02-10.
+        [Fact]
+        public void FixterminAendern_LeadDaysOfTheDeliveryPostcode()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seeds)))
+            {
+                man.MainDevice.GenericConnection.ExecuteNonQuery("INSERT INTO abaVerfuegbarkeitVorlauftage (Mandant, Plz, Versand, Vorlauftage) VALUES (1, '8*', '*', 2)");
+                man.MainDevice.GenericConnection.ExecuteNonQuery("UPDATE ELBELORVKBelege SET A1PLZ = '80331', A1Ort = 'Muenchen' WHERE Mandant = 1 AND BelID = 1");
+                var beleg = new Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(1));
+                ServiceCall(man, beleg, "FixterminAendern", "Fixtermin:=2027-02-12");
+                Assert.Equal(new DateTime(2027, 2, 10), beleg.Liefertermin);
+            }
+        }
+
         // VERF-05: the dialog's check on line 1 takes the article's resource list of the customer's language (V-EN, not
         // the one for every language).
         [Fact]

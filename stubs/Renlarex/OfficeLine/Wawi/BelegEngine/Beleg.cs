@@ -312,8 +312,24 @@ namespace Renlarex.OfficeLine.Wawi.BelegEngine
                 VKHatKommissionierungsfreigabe = Get<short>(r, "Kommissionierungsfreigabe") != 0;
                 Wkz = Get(r, "WKz", "EUR");
                 Belegart = new Belegarten(Mandant).Belegart(Mandant, Erfassungsart, Get<string>(r, "Belegkennzeichen"));
-                // countries of the addresses, taxation and footer text, where the table has them
+                // the addresses (A0 recipient, A1 delivery), taxation and footer text, where the table has them
+                A0Anrede = Get(r, "A0Anrede", string.Empty);
+                A0Name1 = Get(r, "A0Name1", string.Empty);
+                A0Name2 = Get(r, "A0Name2", string.Empty);
+                A0Zusatz = Get(r, "A0Zusatz", string.Empty);
+                A0Strasse = Get(r, "A0Strasse", string.Empty);
+                A0Postleitzahl = Get(r, "A0PLZ", string.Empty);
+                A0Ort = Get(r, "A0Ort", string.Empty);
                 A0Land = Get(r, "A0Land", string.Empty);
+                if (Erfassungsart != Erfassungsart.Verkauf) EKA0AdressNummer = Get<int>(r, "A0AdressNr");
+                A1AdressNummer = Get<int>(r, "A1AdressNr");
+                A1Anrede = Get(r, "A1Anrede", string.Empty);
+                A1Name1 = Get(r, "A1Name1", string.Empty);
+                A1Name2 = Get(r, "A1Name2", string.Empty);
+                A1Zusatz = Get(r, "A1Zusatz", string.Empty);
+                A1Strasse = Get(r, "A1Strasse", string.Empty);
+                A1Postleitzahl = Get(r, "A1PLZ", string.Empty);
+                A1Ort = Get(r, "A1Ort", string.Empty);
                 A1Land = Get(r, "A1Land", string.Empty);
                 A2Land = Get(r, "A2Land", string.Empty);
                 Besteuerung = Get<short>(r, "Besteuerung");
