@@ -547,7 +547,7 @@ namespace RenlarexHost
             }
             var element = t.IsArray ? t.GetElementType() : t.IsGenericType && typeof(IEnumerable).IsAssignableFrom(t) ? t.GetGenericArguments()[0]
                           : typeof(IList).IsAssignableFrom(t) && t.BaseType?.IsGenericType == true && t != typeof(NamedParameters) ? t.BaseType.GetGenericArguments()[0] : null;
-            if (element != null)
+            if (element != null && s != "null")
             {
                 // a list: a,b,c (array, List<T>, HashSet<T>)
                 var items = s.Length == 0 ? new string[0] : s.Split(',');

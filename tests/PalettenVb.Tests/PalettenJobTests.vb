@@ -43,6 +43,18 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-01 from the README's start: the host runner's chain with null for the collis takes the 10 pieces as well.
+    <Fact>
+    Public Sub DocumentTakesPalletPosition_HostRunnerWithoutCollis()
+        Const N = "belnetor.OfficeLine.Wawi.RENROZO.Paletten"
+        Assert.Equal(0, RunHost(_file, "invoke", "Renlarex.OfficeLine.Wawi.BelegEngine.Beleg.new", "Verkauf", "--then", "$1.Load", "1001", "--then",
+                                N & ".BasicFunctions.GetPalettenManager", "$1", "--then", "$1.Positionen", "--then", "$4.get_Item", "0", "--then", "$3.AddPalette",
+                                "1001", "2026", "1", "{PlatzHandle=1001;MengeBasis=10;Menge=10}", "null", "null", "$5", "--then", "$3.ExecuteBeforeOL", "--then", "$3.ExecuteAfterOL"))
+        Using man = OpenDb()
+            Assert.Equal(30D, Menge(man, 1001))
+        End Using
+    End Sub
+
     ' VPAL-01: a stock booking of the article search moves the pallet to its target place.
     <Fact>
     Public Sub StockBookingMovesPallet()
