@@ -85,6 +85,7 @@ Public Class MdeBuildTests
         Dim engine = Release(man, 2612190015L)
         Assert.Equal(0, engine.Errors.NumberOfErrors)
         Assert.Equal("D10001", Scalar(man, "SELECT A0Empfaenger FROM abaKomBelege"))
+        Assert.Equal(2026L, Count(man, "SELECT Belegjahr FROM abaKomBelege"))
         Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM abaKomBelegePositionen WHERE Artikelnummer = 'A-100'")))
         Assert.Equal(1L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Artikelnummer = 'A-100' AND MengeBasis = 5 AND Versandeinheit <> 2001"))
         Assert.Equal(5D, CDec(Scalar(man, "SELECT MengeBasis FROM abaPalettenPos WHERE Versandeinheit = 2001")))

@@ -52,7 +52,7 @@ namespace VerpackV.Tests
             {
                 var row = man.MainDevice.RealConnection().QuerySingle("SELECT Erfassungsart, Periode, Artikelnummer, VerarbeitetStatus FROM abaVerpackVerordnungRecalc");
                 Assert.Equal(4000L, (long)row.Erfassungsart);
-                Assert.Equal(202601L, (long)row.Periode);
+                Assert.Equal(2026001L, (long)row.Periode);
                 Assert.Equal("VPV-100", (string)row.Artikelnummer);
                 Assert.Equal(0L, (long)row.VerarbeitetStatus);
             }
@@ -70,9 +70,9 @@ namespace VerpackV.Tests
                 var conn = man.MainDevice.RealConnection();
                 var rows = conn.Query("SELECT Periode, Artikelnummer, VerarbeitetStatus FROM abaVerpackVerordnungRecalc").ToList();
                 Assert.Single(rows);
-                Assert.Equal(202601L, (long)rows[0].Periode);
+                Assert.Equal(2026001L, (long)rows[0].Periode);
                 Assert.Equal(0L, (long)rows[0].VerarbeitetStatus);
-                Assert.Equal("Belegjahr: 2026; Perioden: 202601, 202602; Artikel: alle",
+                Assert.Equal("Belegjahr: 2026; Perioden: 2026001, 2026002; Artikel: alle",
                              conn.QuerySingle<string>("SELECT Memo FROM abaVerpackVerordnungAusfuehrungsZeiten"));
             }
         }
@@ -87,7 +87,7 @@ namespace VerpackV.Tests
 
                 var conn = man.MainDevice.RealConnection();
                 var hist = conn.QuerySingle("SELECT ID, Periode, Artikelnummer, MengeBasis, GesamtpreisInternEW FROM abaVerpackVerordnungHistorie");
-                Assert.Equal(202601L, (long)hist.Periode);
+                Assert.Equal(2026001L, (long)hist.Periode);
                 Assert.Equal(10m, Convert.ToDecimal(hist.MengeBasis));
                 Assert.Equal(25m, Convert.ToDecimal(hist.GesamtpreisInternEW));
                 var stoff = conn.QuerySingle("SELECT Inhaltsstoff, MengeInGramm FROM abaVerpackVerordnungHistorieInhaltsstoffe WHERE HistorieID = @id", new { id = hist.ID });
@@ -109,7 +109,7 @@ namespace VerpackV.Tests
                 Assert.Equal(2, EntsorgerData.Get(man, false).Count());
                 Assert.Equal("Duales System Grün", EntsorgerData.Get(man, "GRUENPUNKT").Bezeichnung);
                 Assert.Equal("Papier/Pappe/Karton", InhaltsstoffData.Get(man, "PAPIER").Bezeichnung);
-                Assert.Equal(new[] { 202602 }, PeriodenHelper.GetPerioden(man, 2026, new[] { 2 }));
+                Assert.Equal(new[] { 2026002 }, PeriodenHelper.GetPerioden(man, 2026, new[] { 2 }));
 
                 EntsorgerData.Delete(man, "ALTENTS");
                 Assert.Null(EntsorgerData.Get(man, "ALTENTS"));
@@ -160,11 +160,11 @@ namespace VerpackV.Tests
             {
                 var conn = man.MainDevice.RealConnection();
                 RunMacro(man, new HistorieRefresh(), Refresh("13;0", false));
-                Assert.Contains("Perioden: 202601, 202602;", conn.Query<string>("SELECT Memo FROM abaVerpackVerordnungAusfuehrungsZeiten").Last());
+                Assert.Contains("Perioden: 2026001, 2026002;", conn.Query<string>("SELECT Memo FROM abaVerpackVerordnungAusfuehrungsZeiten").Last());
                 Assert.Equal(1, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc"));
 
                 RunMacro(man, new HistorieRefresh(), Refresh("2", false));
-                Assert.Equal(1, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc WHERE Periode = 202601"));
+                Assert.Equal(1, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc WHERE Periode = 2026001"));
 
                 conn.Execute("UPDATE ELBELORKontokorrent SET USER_OhneVerpackungStatistikmengen = -1 WHERE Kto = 'D10000'");
                 RunMacro(man, new HistorieRefresh(), Refresh("1", false));
@@ -175,7 +175,7 @@ namespace VerpackV.Tests
                 RunMacro(man, new HistorieRefresh(), Refresh("1", false));
                 Assert.Equal(0, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc"));
 
-                new VerpackVerordnungRecalcManager(man).RestoreRecalcItems(new[] { 202601 }, null, 0, 4100, 2026);
+                new VerpackVerordnungRecalcManager(man).RestoreRecalcItems(new[] { 2026001 }, null, 0, 4100, 2026);
                 Assert.Equal(0, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc"));
             }
         }

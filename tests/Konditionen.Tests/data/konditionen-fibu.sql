@@ -5,7 +5,7 @@ GO
 UPDATE abaKondVKBelPos SET Tan = 41 WHERE Mandant = 1 AND BelId = 4801 AND KonditionID = 2
 GO
 INSERT INTO ELBELORBuchungserfassung (Mandant, Tan, SitzungsHandle, Journal, Periode, BelegDatum, BuchungsDatum, BelegNummer, BuchungsText, KontoSoll, KontoHaben, Betrag, BetragEW, Attribut)
-VALUES (1, 41, 1, 1, 202612, '2026-12-18', '2026-12-18', '300123', 'A-100  Jahresbonus', '4400', '3070', 7.2, 7.2, 4202761)
+VALUES (1, 41, 1, 1, 2026012, '2026-12-18', '2026-12-18', '300123', 'A-100  Jahresbonus', '4400', '3070', 7.2, 7.2, 4202761)
 GO
 INSERT INTO ELBELOROffenePosten (Mandant, Tan, OPNummer, Kto, KontoTyp, Betrag, Datum) VALUES (1, 41, '300123', 'D100', 1, 7.2, '2026-12-18')
 GO

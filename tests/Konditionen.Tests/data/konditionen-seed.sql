@@ -85,7 +85,7 @@ GO
 DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 4801
 GO
 INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegjahr, Belegdatum, Periode, A0Empfaenger, A1Name1, WKz, Liefertermin, USER_Konditionsliste)
-VALUES (1, 4801, 'VRE', 300123, 2026, '2026-12-18', 202612, 'D100', 'Muster GmbH', 'EUR', '2026-12-18', 'KL1')
+VALUES (1, 4801, 'VRE', 300123, 2026, '2026-12-18', 2026012, 'D100', 'Muster GmbH', 'EUR', '2026-12-18', 'KL1')
 GO
 DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID = 4801
 GO

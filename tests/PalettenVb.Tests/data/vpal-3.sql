@@ -47,7 +47,7 @@ INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Best
 GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) SELECT 1, 'EF', 'Entnahme Fertigung', -1 WHERE NOT EXISTS (SELECT 1 FROM ELBELORLagerbewegungsarten WHERE Mandant = 1 AND Bewegungsart = 'EF')
 GO
-INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) SELECT 1, 202612, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0 WHERE NOT EXISTS (SELECT 1 FROM ELBELORMandantenPerioden WHERE Mandant = 1 AND Jahr = 2026 AND Periode = 12)
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) SELECT 1, 2026012, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0 WHERE NOT EXISTS (SELECT 1 FROM ELBELORMandantenPerioden WHERE Mandant = 1 AND Jahr = 2026 AND Periode = 12)
 GO
 -- Pallet processing books a finished-goods feedback per pallet (property 250203924 = 1, PPS).
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203924, 0, 1, 'Paletten Rueckmeldungstyp', '1', '*')

@@ -38,7 +38,7 @@ INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Best
 GO
 INSERT INTO ELBELORLagerbewegungsarten (Mandant, Bewegungsart, Bezeichnung, Bestandswirkung) VALUES (1, 'EF', 'Entnahme Fertigung', -1)
 GO
-INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) VALUES (1, 202612, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0)
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) VALUES (1, 2026012, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0)
 GO
 INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt) VALUES (701, 1, 0, 2026, 701, 'SN-ART', 'Motor', 'MOTOR', 2, 2, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 12, 'EF', -1, 0, '')
 GO

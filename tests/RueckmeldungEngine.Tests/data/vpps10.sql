@@ -20,7 +20,7 @@ INSERT INTO ELBELORPpsArbeitsplaetze (Arbeitsplatznummer, Mandant, Bezeichnung1,
 DELETE FROM ELBELORMitarbeiter WHERE Mandant = 1 AND Nummer = 'M1';
 INSERT INTO ELBELORMitarbeiter (Mandant, Nummer, Name, Matchcode, Aktiv, Pausenabzug, KostensatzRuesten, KostensatzBetrieb) VALUES (1, 'M1', 'Werker', 'WERKER', -1, 0, 30, 30);
 DELETE FROM ELBELORMandantenPerioden WHERE Mandant = 1 AND Jahr = 2026;
-INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) VALUES (1, 202612, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0);
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende, Gesperrt) VALUES (1, 2026012, 2026, 12, '2026-12-01', '2026-12-31 23:59:59', 0);
 DELETE FROM ELBELORPpsFaBelege WHERE Mandant = 1 AND BelID = 1001;
 INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt)
 VALUES (1001, 1, 0, 2026, 1001, 'P-100', 'Produkt', 'PRODUKT', 10, 10, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 2, 'EF', -1, 0, '');

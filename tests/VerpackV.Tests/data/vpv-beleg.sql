@@ -1,4 +1,4 @@
--- VPV-01: account D10000, article VPV-100 and a sales document 9001 (period 202601) with one article position
+-- VPV-01: account D10000, article VPV-100 and a sales document 9001 (period 2026001) with one article position
 DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer = 'VPV-100'
 GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit) VALUES (1, 'VPV-100', 'VPV', 'Artikel im Versandkarton', 'Stk')
@@ -10,7 +10,7 @@ GO
 DELETE FROM ELBELORVKBelege WHERE Mandant = 1 AND BelID = 9001
 GO
 INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, A0Land, WKz)
-VALUES (1, 9001, 'VRE', 9001, '2026-01-15', 2026, 202601, 'D10000', 'DE', 'EUR')
+VALUES (1, 9001, 'VRE', 9001, '2026-01-15', 2026, 2026001, 'D10000', 'DE', 'EUR')
 GO
 DELETE FROM ELBELORVKBelegePositionen WHERE Mandant = 1 AND BelID = 9001
 GO

@@ -9,5 +9,5 @@ DELETE FROM abaVerpackVerordnungGruppen WHERE Mandant = 1;
 INSERT INTO abaVerpackVerordnungGruppen (Mandant, Gruppe, Bezeichnung, Aktiv) VALUES (1, 'KARTON', 'Versandkarton', -1);
 -- company periods January/February 2026 (PeriodenHelper.GetPerioden)
 DELETE FROM ELBELORMandantenPerioden WHERE Mandant = 1 AND Jahr = 2026;
-INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende) VALUES (1, 202601, 2026, 1, '2026-01-01', '2026-01-31');
-INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende) VALUES (1, 202602, 2026, 2, '2026-02-01', '2026-02-28');
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende) VALUES (1, 2026001, 2026, 1, '2026-01-01', '2026-01-31');
+INSERT INTO ELBELORMandantenPerioden (Mandant, PeriodeGesamt, Jahr, Periode, Beginn, Ende) VALUES (1, 2026002, 2026, 2, '2026-02-01', '2026-02-28');

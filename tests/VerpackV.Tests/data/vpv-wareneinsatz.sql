@@ -11,12 +11,12 @@ GO
 INSERT INTO abaVerpackVerordnungInhaltsstoffeArtikel (Mandant, Artikelnummer, AuspraegungID, Inhaltsstoff, GueltigVon, GueltigBis, MengeInGramm, Vererbung) VALUES (1, 'VPV-RM', 0, 'PAPIER', '2026-01-01', '2026-12-31', 10, -1)
 GO
 INSERT INTO abaVerpackVerordnungRecalc (Mandant, Erfassungsart, Periode, Artikelnummer, AuspraegungID, Charge, ErstelltAm, VerarbeitetStatus, Kto, A0Land, A1Land, Liefertermin, Menge, GesamtpreisInternEW)
-VALUES (1, 4000, 202601, 'VPV-200', 0, 'W7', '2026-01-16', 0, 'D10000', 'DE', 'DE', '2026-01-16', 4, 8)
+VALUES (1, 4000, 2026001, 'VPV-200', 0, 'W7', '2026-01-16', 0, 'D10000', 'DE', 'DE', '2026-01-16', 4, 8)
 GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit) VALUES (1, 'VPV-200', 'VPV2', 'Artikel aus Charge', 'Stk')
 GO
 INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegnummer, Belegdatum, Belegjahr, Periode, A0Empfaenger, A0Land, WKz)
-VALUES (1, 9002, 'VRE', 9002, '2026-01-16', 2026, 202601, 'D10000', 'DE', 'EUR')
+VALUES (1, 9002, 'VRE', 9002, '2026-01-16', 2026, 2026001, 'D10000', 'DE', 'EUR')
 GO
 INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, GesamtpreisInternEW)
 VALUES (1, 9002, 9102, 1, 1, 'VPV-200', 0, 'Artikel aus Charge', 'Stk', 4, 4, 2, 8, 8)
