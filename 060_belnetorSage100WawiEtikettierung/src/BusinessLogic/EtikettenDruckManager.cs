@@ -502,7 +502,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
                             }
                             break;
                         case ChargeSerienNrModes.Keine:
-                            etikettConfigCol.ForEach(p => p.Anzahl = belnetor.Sage100.Wawi.Etikettierung.Data.EtikettConfigData.GetEtikettenAnzahl(p, _etikettMode, rueckmeldung.Menge, false));
+                            etikettConfigCol.ForEach(p => p.Anzahl = belnetor.Sage100.Wawi.Etikettierung.Data.EtikettConfigData.GetEtikettenAnzahl(p, _etikettMode, lagerplatz.Menge, false));
                             AddEtikett(tempItem.Get(mandant, beleg, rueckmeldung, lagerplatz, null, null, _username, _etikettMode, chargeSeriennriModus), etikettConfigCol);
                             break;
                     }
