@@ -40,11 +40,12 @@ namespace SqlServerStandIn
         /// <summary>The SQLite text this command runs.</summary>
         public string TranslatedText => WritableViews(InlineTableFunctions(TSqlTranslator.Translate(CommandText)));
 
-        private static readonly Regex WriteTarget = new Regex(@"^\s*(?:UPDATE|INSERT\s+INTO|DELETE\s+FROM)\s+\[?(\w+)\]?", RegexOptions.IgnoreCase);
+        private static readonly Regex WriteTarget = new Regex(@"^[\s;]*(?:WITH\b.*?\)\s*)?(?:UPDATE|INSERT\s+INTO|DELETE\s+FROM)\s+\[?(\w+)\]?", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         private static readonly Regex SingleTableView = new Regex(@"\bAS\s+SELECT\s+\*\s+FROM\s+\[?(\w+)\]?\s*;?\s*$", RegexOptions.IgnoreCase);
 
         /// <summary>A write to a view that is SELECT * of one table (the ERP's KHK* names of its ELBELOR* tables) goes to that
-        /// table: SQL Server writes through such a view, SQLite does not.</summary>
+        /// table, also after a leading WITH clause (050's ;WITH … UPDATE … FROM … JOIN …): SQL Server writes through such a view,
+        /// SQLite does not.</summary>
         private string WritableViews(string sql)
         {
             var m = WriteTarget.Match(sql);

@@ -184,6 +184,34 @@ namespace Chargenkosten.Tests
             }
         }
 
+        /// <summary>A company with FA 5002 and the sales lines of its batch P-2 (chk-vk-seed.sql; the lines' MittlererEK and Roherloes
+        /// from chk-erpschema.sql until ErpSchema.sql holds them).</summary>
+        private static string NewSalesDatabase()
+        {
+            var file = NewFaDatabase();
+            HostSession.Seed(file, new[] { "chk-erpschema.sql", "chk-vk-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)));
+            return file;
+        }
+
+        // CHK-03: with sales costing on, saving FA 5002 gives each sales line of the made batch P-2 (10.00) its mean purchase price
+        // over its batches by quantity and its gross margin: 601 (4 of P-2) 10.00 and 60 - 40 = 20; 602 (1 of P-2, 4 of P-1 at
+        // 8.00) 42 / 5 = 8.40 and 75 - 42 = 33. A second save leaves the lines alone (a margin changed in between stays).
+        [Fact]
+        public void FaSaveBeleg_SetsMeanPriceAndMarginOfTheBatchSalesLines()
+        {
+            var db = NewSalesDatabase();
+            const string lines = "SELECT BelPosID || ':' || MittlererEK || ':' || Roherloes FROM ELBELORVKBelegePositionen WHERE BelID = 6 ORDER BY BelPosID";
+            Assert.Equal(0, Run(db, "garritix", "FA_SaveBeleg", "FaBelID=5002"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(new[] { "601:10:20", "602:8.4:33" }, man.MainDevice.RealConnection.Query<string>(lines).ToArray());
+                man.MainDevice.RealConnection.Execute("UPDATE ELBELORVKBelegePositionen SET Roherloes = 0 WHERE BelPosID = 601");
+            }
+            Assert.Equal(0, Run(db, "garritix", "FA_SaveBeleg", "FaBelID=5002"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(new[] { "601:10:0", "602:8.4:33" }, man.MainDevice.RealConnection.Query<string>(lines).ToArray());
+        }
+
         /// <summary>The production feedback <paramref name="id"/> as the PPS engine (188) loads it, handed to the batch costs'
         /// handler under <paramref name="list"/> in the parameter bag, as the host fires the feedback events.</summary>
         private static bool FireRueckmeldung(Mandant man, GarritixDefinitionManager.GarritixListId list, Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung rm)
