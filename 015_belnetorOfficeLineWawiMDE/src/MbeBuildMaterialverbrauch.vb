@@ -55,7 +55,7 @@ Public Class MbeBuildMaterialverbrauch
     
     Private Sub UpdateUserNachstellung(ByVal rm As Rueckmeldung)
         Dim sql As New Text.StringBuilder
-        sql.Append("Update KHKPPSRueckmeldungen SET USER_Nachstellung = -1 ")
+        sql.Append("Update abaPpsRueckmeldungenUserFields SET USER_Nachstellung = -1 ")
         sql.AppendFormat(" WHERE Mandant = {0} AND RueckmeldungID = {1}", Me.Man.Id, rm.RueckmeldungsHandle)
 
         Try
