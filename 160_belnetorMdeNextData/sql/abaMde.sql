@@ -156,6 +156,17 @@ CREATE TABLE abaArtikelLadungstraeger (
 )
 GO
 
+CREATE TABLE abaAustauschArtikel (
+    Mandant smallint NOT NULL,
+    Artikelnummer varchar(255) NOT NULL,
+    AuspraegungID int NOT NULL,
+    AustauschArtikelnummer varchar(255) NOT NULL,
+    AustauschAuspraegungID int NOT NULL,
+    [Timestamp] rowversion,
+    PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID, AustauschArtikelnummer, AustauschAuspraegungID)
+)
+GO
+
 CREATE TABLE abaDictionary (
     ID int NOT NULL,
     Ausdruck varchar(255) NOT NULL,
@@ -1373,6 +1384,30 @@ CREATE TABLE abaReservierungen (
     ErfassungsKey varchar(255) NULL,
     Liefertermin datetime NULL,
     [Timestamp] rowversion
+)
+GO
+
+CREATE TABLE abaSysMessages (
+    app varchar(255) NOT NULL,
+    ID int NOT NULL,
+    Language varchar(255) NOT NULL,
+    Message varchar(max) NULL,
+    Type int NULL,
+    Icon int NULL,
+    [Default] int NULL,
+    [Timestamp] rowversion,
+    PRIMARY KEY (app, ID, Language)
+)
+GO
+
+CREATE TABLE abaSysStrings (
+    app varchar(255) NOT NULL,
+    id int NOT NULL,
+    Language varchar(255) NOT NULL,
+    resource varchar(255) NOT NULL,
+    String varchar(max) NULL,
+    [Timestamp] rowversion,
+    PRIMARY KEY (app, id, Language, resource)
 )
 GO
 
