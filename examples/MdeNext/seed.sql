@@ -156,7 +156,3 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
 GO
 UPDATE ELBELORArtikel SET Lagerfuehrung = -1 WHERE Mandant = 1 AND Artikelnummer = 'A-100'
 GO
--- mde1's last documents read the shipped view of captured documents (status and position count; the server
--- tests' view abavwTestErfassteBelege has neither)
-UPDATE abaMdeUser SET IstBelegView = 'abavwMdeErfassteBelege' WHERE UserName = 'mde1'
-GO

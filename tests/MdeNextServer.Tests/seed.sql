@@ -11,12 +11,8 @@ INSERT INTO ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung
 GO
 INSERT INTO ELBELORMitarbeiter (Mandant, Nummer, UserName, Name, Matchcode, Aktiv, Kartennummer) VALUES (1, '4711', 'mde1', 'Maria Muster', 'MUSTER', -1, 'K-4711')
 GO
--- Captured documents of a user (abaMdeUser.IstBelegView).
-CREATE VIEW abavwTestErfassteBelege AS
-SELECT b.Mandant, b.MachineID, b.SessionID, b.MdeBelID, b.MdeErfasser, b.MdeBelegart AS Feld1, b.Empfaenger AS Feld2, b.MdeWarnungen AS Meldung
-FROM abaMdeBelege b WHERE b.IstSollBeleg = 0
-GO
-INSERT INTO abaMdeUser (UserName, Description, Mitarbeiternummer, Aktiv, Standort, IstBelegView) VALUES ('mde1', 'Lager 1', '4711', -1, NULL, 'abavwTestErfassteBelege')
+-- Captured documents of a user (abaMdeUser.IstBelegView): the shipped view abavwMdeErfassteBelege (160/sql).
+INSERT INTO abaMdeUser (UserName, Description, Mitarbeiternummer, Aktiv, Standort, IstBelegView) VALUES ('mde1', 'Lager 1', '4711', -1, NULL, 'abavwMdeErfassteBelege')
 GO
 INSERT INTO abaMdeFarben (ID, FarbeId, Bezeichnung, FarbeIdHex) VALUES (1, 255, 'Rot', '#FF0000')
 GO
@@ -24,13 +20,8 @@ INSERT INTO abaMdeArbeitsplaetze (Mandant, Arbeitsplatz, Matchcode, Aktiv) VALUE
 GO
 INSERT INTO abaLadungstraeger (Mandant, Ladungstraeger, Bezeichnung, Matchcode, Aktiv, Typ, IstMDE) VALUES (1, 'EUR', 'Europalette', 'EUR', -1, 0, -1)
 GO
--- Data source of the open target documents of type WE (abaMdeBelegarten.SollbelegView).
-CREATE VIEW abavwTestSollBelegeWE AS
-SELECT b.Mandant, b.MachineID, b.SessionID, b.MdeBelID, b.MdeBelegkennzeichen, b.InBearbeitung, b.Standort, b.Liefertermin,
-       b.ReferenzBelID, b.FarbeIdHex, b.Matchcode AS Feld1, b.Referenznummer AS Feld2, b.Empfaenger AS Feld3
-FROM abaMdeBelege b WHERE b.IstSollBeleg = -1 AND b.IstVerarbeitet = 0
-GO
-INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstSollBeleg, Aktiv, SollbelegView) VALUES ('WE', 'Wareneingang', -1, -1, 'abavwTestSollBelegeWE')
+-- Data source of the open target documents of type WE (abaMdeBelegarten.SollbelegView): the shipped view abavwAbfSollBelege (153/sql).
+INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstSollBeleg, Aktiv, SollbelegView) VALUES ('WE', 'Wareneingang', -1, -1, 'abavwAbfSollBelege')
 GO
 INSERT INTO abaMdeBelege (MachineID, Mandant, SessionID, MdeBelID, MdeBelegkennzeichen, MdeBelegart, Empfaenger, Belegdatum, Referenznummer, ReferenzBelID, IstSollBeleg, IstVerarbeitet, IstBearbeitet, Liefertermin, Matchcode, FarbeIdHex)
 VALUES ('SERVER', 1, 1, 1001, 'WE', 'Wareneingang', '70001', '2026-12-01', 'B-1001', 501, -1, 0, 0, '2026-12-20', 'Lieferant A', '#FF0000')
@@ -79,12 +70,12 @@ INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, LagerplatzID, IstIn
 GO
 INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, MengeBasis) VALUES (1, 3400001, 2026, 1, 'A-100', 0, 12)
 GO
--- Event of document type WE: quantity check by a customer procedure.
-CREATE PROCEDURE abaspTestWEMengePruefen @Artikelnummer varchar(255), @Menge decimal(18,3)
-AS
-SELECT 2 AS Type, 'Menge ' + CAST(@Menge AS varchar(20)) + ' zu groß für ' + @Artikelnummer AS Message WHERE @Menge > 5
+-- Event of document type WE: the shipped quantity check abaspAbfMengePruefen (153/sql) against purchase process 802,
+-- where 5 x A-100 are ordered and none delivered.
+INSERT INTO ELBELOREKVorgaengePositionen (Mandant, VorID, VorPosID, GGErfuellt, PosType, Artikelnummer, AuspraegungID, GGBestellt, GGGeliefert, GGRetour)
+VALUES (1, 802, 8021, 0, 0, 'A-100', 0, 5, 0, 0)
 GO
-INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'WE', 1, 'PositionSpeichern', 'abaspTestWEMengePruefen', -1)
+INSERT INTO abaMdeBelegartenEvents (Mandant, Kennzeichen, Priority, Event, StoredProcedure, Aktiv) VALUES (1, 'WE', 1, 'PositionSpeichern', 'abaspAbfMengePruefen', -1)
 GO
 -- Sales order process 801 of customer D10001: 5 x A-100 ordered, 1 delivered.
 INSERT INTO ELBELORAdressen (Adresse, Mandant) VALUES (501, 1)
