@@ -10,6 +10,7 @@ CREATE TABLE abaTransporteinheiten (
     Kennzeichen varchar(255) NULL,
     Fahrer varchar(255) NULL,
     ErstelltDatum datetime NULL,
+    [Timestamp] rowversion,
     PRIMARY KEY (Mandant, Transporteinheit)
 )
 GO
