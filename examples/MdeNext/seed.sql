@@ -152,8 +152,6 @@ GO
 INSERT INTO abaMengeneinheiten (ME, IstGewichtseinheit, Umrechungsfaktor) VALUES ('Krt', 0, 1)
 GO
 -- the ERP user field the app shows as memo of an article (PositionInfoMemoViewModel reads it)
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MdeMemo', 12, 'MDE-Memo', 255, -1, 0, 0, 0)
-GO
 UPDATE ELBELORArtikel SET Lagerfuehrung = -1 WHERE Mandant = 1 AND Artikelnummer = 'A-100'
 GO
 -- mde1's last documents read the shipped view of captured documents (status and position count; the server

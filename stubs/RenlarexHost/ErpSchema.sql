@@ -61,7 +61,10 @@ CREATE TABLE USysClassFields (
 )
 GO
 -- The user fields of the add-on that its code reads, as it registers them when it is set up (USysClassFields; the columns
--- are in the CREATE TABLEs of this file, those of the serial numbers in 109's abaSeriennummern).
+-- are in the CREATE TABLEs of this file, those of the add-on's own tables in the module sql that creates them: serial
+-- numbers 109 abaSeriennummern, feedback 034 abaPpsRueckmeldungenUserFields, label applicator 094
+-- abaPalEtiApplikatorPaletten). The class is the one the code reads the field for; the type is the one
+-- the code reads and writes (1 flag, 3 short, 4 integer, 5 decimal, 8 date, 10 text, 12 memo).
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('Charge', 'USER_EK', 5, 'EK', 255, -1, 0, 0, 0),
     ('Charge', 'USER_KostenArbeitsplatz', 5, 'KostenArbeitsplatz', 255, -1, 0, 0, 0),
@@ -122,21 +125,77 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
     ('VKBelegart', 'USER_ChargenpreisBasisBelegart', 10, 'ChargenpreisBasisBelegart', 255, -1, 0, 0, 0),
     ('VKBelegart', 'USER_MitEtikettierung', 1, 'MitEtikettierung', 255, -1, 0, 0, 0),
     ('VKBelegart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0),
-    ('VKBelegart', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0)
+    ('VKBelegart', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ChargenExport', 3, 'ChargenExport', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_EtikettDrucker', 10, 'EtikettDrucker', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ExportModus', 3, 'ExportModus', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_IstKonditionenDrucken', 1, 'IstKonditionenDrucken', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_IstKonditionenSortieren', 1, 'IstKonditionenSortieren', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_IstStaffelKonditionenAuto', 1, 'IstStaffelKonditionenAuto', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MdeBelegFreigabeMengeModus', 3, 'MdeBelegFreigabeMengeModus', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MdeUebernahmeBearbeiterZielbeleg', 3, 'MdeUebernahmeBearbeiterZielbeleg', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MdeUebernahmeLieferterminZielbeleg', 3, 'MdeUebernahmeLieferterminZielbeleg', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitKalkulationGewichte', 1, 'MitKalkulationGewichte', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitLadungstraeger', 1, 'MitLadungstraeger', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitLadungstraegerAuto', 1, 'MitLadungstraegerAuto', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitQSPruefProtokoll', 1, 'MitQSPruefProtokoll', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitVersandeinheiten', 1, 'MitVersandeinheiten', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_MitVersandeinheitenErfassung', 1, 'MitVersandeinheitenErfassung', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_PalettenExport', 3, 'PalettenExport', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_PruefeAuslieferungAb', 3, 'PruefeAuslieferungAb', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_PruefeVerfuegbarkeitBelegBeforeSave', 3, 'PruefeVerfuegbarkeitBelegBeforeSave', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_PruefeVerfuegbarkeitBelegTransform', 3, 'PruefeVerfuegbarkeitBelegTransform', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ReservierungModus', 3, 'ReservierungModus', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ReservierungModusErfassung', 3, 'ReservierungModusErfassung', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ReservierungWirkung', 3, 'ReservierungWirkung', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_TransporteinheitenExport', 3, 'TransporteinheitenExport', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_UebernahmeLieferterminAusVorbeleg', 1, 'UebernahmeLieferterminAusVorbeleg', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_UebernahmeWkzAusVorbeleg', 1, 'UebernahmeWkzAusVorbeleg', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_UebernahmeZusatzkostenVorbeleg', 1, 'UebernahmeZusatzkostenVorbeleg', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_UebernahmeZuschlagVorbeleg', 1, 'UebernahmeZuschlagVorbeleg', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_VerleihBewegungsartKennung', 3, 'VerleihBewegungsartKennung', 255, -1, 0, 0, 0),
+    ('VKBelegart', 'USER_ZusatzkostenWirkung', 3, 'ZusatzkostenWirkung', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('EKBelegart', 'USER_MitEtikettierung', 1, 'MitEtikettierung', 255, -1, 0, 0, 0),
     ('EKBelegart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0),
-    ('EKBelegart', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0)
+    ('EKBelegart', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_AutoZubehoer', 1, 'AutoZubehoer', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_EtikettDrucker', 10, 'EtikettDrucker', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_MdeUebernahmeBearbeiterZielbeleg', 3, 'MdeUebernahmeBearbeiterZielbeleg', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_MdeUebernahmeLieferterminZielbeleg', 3, 'MdeUebernahmeLieferterminZielbeleg', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_MitChargenAnalysenKto', 1, 'MitChargenAnalysenKto', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_ReservierungModus', 3, 'ReservierungModus', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_ReservierungModusErfassung', 3, 'ReservierungModusErfassung', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_ReservierungWirkung', 3, 'ReservierungWirkung', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_UebernahmeZusatzkostenVorbeleg', 1, 'UebernahmeZusatzkostenVorbeleg', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_VerleihBewegungsartKennung', 3, 'VerleihBewegungsartKennung', 255, -1, 0, 0, 0),
+    ('EKBelegart', 'USER_ZusatzkostenWirkung', 3, 'ZusatzkostenWirkung', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
-    ('Lagerbewegungsart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0)
+    ('Lagerbewegungsart', 'USER_MitEtikettierungRFID', 1, 'MitEtikettierungRFID', 255, -1, 0, 0, 0),
+    ('Lagerbewegungsart', 'USER_MitEtikettierung', 1, 'MitEtikettierung', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('Kontokorrent', 'USER_MitPostetikett', 1, 'MitPostetikett', 255, -1, 0, 0, 0),
     ('Kontokorrent', 'USER_CharAnaLiefBewertung', 10, 'CharAnaLiefBewertung', 1, -1, 0, 0, 0),
     ('Kontokorrent', 'USER_CharAnaLiefBewertungAbDatum', 8, 'CharAnaLiefBewertungAbDatum', 255, -1, 0, 0, 0),
-    ('Kontokorrent', 'USER_MitReservierung', 1, 'MitReservierung', 255, -1, 0, 0, 0)
+    ('Kontokorrent', 'USER_MitReservierung', 1, 'MitReservierung', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_AnlieferungTage', 3, 'AnlieferungTage', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_CheckFreigabeStatusChFuerStatusOP', 1, 'CheckFreigabeStatusChFuerStatusOP', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_Crossdocking', 10, 'Crossdocking', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_DruckAnalysezertifikat', 1, 'DruckAnalysezertifikat', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_Konditionsliste', 10, 'Konditionsliste', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_LieferantenNR', 10, 'LieferantenNR', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_LieferungChargenrein', 1, 'LieferungChargenrein', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_MdeMemo', 12, 'MdeMemo', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_Nachlieferung', 1, 'Nachlieferung', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_OhneVerpackungStatistikmengen', 1, 'OhneVerpackungStatistikmengen', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_PdfExport', 1, 'PdfExport', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_PalEtikettVkDrucken', 10, 'PalEtikettVkDrucken', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_SpracheRessListe', 10, 'SpracheRessListe', 10, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_Teilmengenlieferung', 1, 'Teilmengenlieferung', 255, -1, 0, 0, 0),
+    ('Kontokorrent', 'USER_UebernahmeZuschlagVorbeleg', 1, 'UebernahmeZuschlagVorbeleg', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('Artikel', 'USER_PpsMaLagerplatzSetzen', 1, 'PpsMaLagerplatzSetzen', 255, -1, 0, 0, 0),
@@ -201,7 +260,32 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
     ('Artikel', 'USER_MHDManuelleEingabe', 3, 'MHDManuelleEingabe', 255, -1, 0, 0, 0),
     ('Artikel', 'USER_SeriennummerManuelleEingabe', 3, 'SeriennummerManuelleEingabe', 255, -1, 0, 0, 0),
     ('Artikel', 'USER_SeriennummerMHDManuelleEingabe', 3, 'SeriennummerMHDManuelleEingabe', 255, -1, 0, 0, 0),
-    ('Artikel', 'USER_IstPalettenArtikel', 3, 'IstPalettenArtikel', 255, -1, 0, 0, 0)
+    ('Artikel', 'USER_IstPalettenArtikel', 3, 'IstPalettenArtikel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_AnnahmeschlussWochentag', 3, 'AnnahmeschlussWochentag', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_DruckAnalysezertifikat', 3, 'DruckAnalysezertifikat', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_ErwDruckChargendokErforderlich', 1, 'ErwDruckChargendokErforderlich', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_EtikettPreis', 1, 'EtikettPreis', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_HandelseinheitME', 10, 'HandelseinheitME', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstMengeVPManuell', 1, 'IstMengeVPManuell', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstPackstueck', 1, 'IstPackstueck', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_IstVerleihartikel', 1, 'IstVerleihartikel', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MdeMemo', 12, 'MdeMemo', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MehrproduktionZulaessig', 1, 'MehrproduktionZulaessig', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MengeArtColli', 3, 'MengeArtColli', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MitChargenAnalysenEK', 1, 'MitChargenAnalysenEK', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_MitChargenAnalysenVK', 1, 'MitChargenAnalysenVK', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_Nachlieferung', 1, 'Nachlieferung', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_OCDate', 8, 'OCDate', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_OhneVerpackungStatistikmengen', 1, 'OhneVerpackungStatistikmengen', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_PickPlatzID', 4, 'PickPlatzID', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_Qualitaetssicherungszeit', 3, 'Qualitaetssicherungszeit', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_RetrogradBuchen', 1, 'RetrogradBuchen', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerleihungPartiepflicht', 1, 'VerleihungPartiepflicht', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerweildauerEndverbraucher', 4, 'VerweildauerEndverbraucher', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerweildauerHersteller', 4, 'VerweildauerHersteller', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerweildauerModus', 4, 'VerweildauerModus', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerweildauerVerkaufsstelle', 4, 'VerweildauerVerkaufsstelle', 255, -1, 0, 0, 0),
+    ('Artikel', 'USER_VerweildauerZentrallager', 4, 'VerweildauerZentrallager', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('ArtikelVarianten', 'USER_GewichtBasisNetto', 5, 'GewichtBasisNetto', 255, -1, 0, 0, 0),
@@ -211,7 +295,14 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
     ('ArtikelVarianten', 'USER_GewichtVKNetto', 5, 'GewichtVKNetto', 255, -1, 0, 0, 0),
     ('ArtikelVarianten', 'USER_GewichtVKBrutto', 5, 'GewichtVKBrutto', 255, -1, 0, 0, 0),
     ('ArtikelVarianten', 'USER_GewichtVPNetto', 5, 'GewichtVPNetto', 255, -1, 0, 0, 0),
-    ('ArtikelVarianten', 'USER_GewichtVPBrutto', 5, 'GewichtVPBrutto', 255, -1, 0, 0, 0)
+    ('ArtikelVarianten', 'USER_GewichtVPBrutto', 5, 'GewichtVPBrutto', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_MengeVerfuegbarHeute', 5, 'MengeVerfuegbarHeute', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_NaehrwertHinweis', 10, 'NaehrwertHinweis', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_NaehrwertMEProHundert', 10, 'NaehrwertMEProHundert', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_NaehrwertPortionME', 10, 'NaehrwertPortionME', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_NaehrwertPortionMenge', 5, 'NaehrwertPortionMenge', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_NaehrwertPortionMengeNks', 3, 'NaehrwertPortionMengeNks', 255, -1, 0, 0, 0),
+    ('ArtikelVarianten', 'USER_Produktionsvorlaufzeit', 3, 'Produktionsvorlaufzeit', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('Seriennummer', 'USER_ErstelltDatum', 8, 'ErstelltDatum', 8, -1, 0, 0, 0),
@@ -231,21 +322,144 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
     ('Seriennummer', 'USER_Sperrgrund', 3, 'Sperrgrund', 2, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
-    ('EKBelege', 'USER_CharAnaLiefBewertungIgnore', 1, 'CharAnaLiefBewertungIgnore', 255, -1, 0, 0, 0)
+    ('EKBeleg', 'USER_CharAnaLiefBewertungIgnore', 1, 'CharAnaLiefBewertungIgnore', 255, -1, 0, 0, 0),
+    ('EKBeleg', 'USER_Abgangsort', 10, 'Abgangsort', 50, -1, 0, 0, 0),
+    ('EKBeleg', 'USER_IstSteuercodeByOL', 1, 'IstSteuercodeByOL', 255, -1, 0, 0, 0),
+    ('EKBeleg', 'USER_MdeErfasser', 10, 'MdeErfasser', 255, -1, 0, 0, 0),
+    ('EKBeleg', 'USER_MdeKommissionierStatus', 3, 'MdeKommissionierStatus', 255, -1, 0, 0, 0),
+    ('EKBeleg', 'USER_Standort', 10, 'Standort', 255, -1, 0, 0, 0),
+    ('EKBeleg', 'USER_VerleihJobID', 4, 'VerleihJobID', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
-    ('PpsFaBelege', 'USER_ChargePalVorlage', 10, 'ChargePalVorlage', 255, -1, 0, 0, 0),
-    ('PpsFaBelege', 'USER_StatusVEEtikettierung', 3, 'StatusVEEtikettierung', 255, -1, 0, 0, 0),
-    ('PpsFaBelege', 'USER_ArbeitsplatzVEEtikettierung', 10, 'ArbeitsplatzVEEtikettierung', 255, -1, 0, 0, 0),
-    ('PpsFaBelege', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0),
-    ('PpsFaBelege', 'USER_FALetztesMHD', 8, 'FALetztesMHD', 255, -1, 0, 0, 0),
-    ('PpsFaBelege', 'USER_MengeHandelseinheitVEEtikettierung', 5, 'MengeHandelseinheitVEEtikettierung', 255, -1, 0, 0, 0)
+    ('Fertigungsauftrag', 'USER_ChargePalVorlage', 10, 'ChargePalVorlage', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_StatusVEEtikettierung', 3, 'StatusVEEtikettierung', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_ArbeitsplatzVEEtikettierung', 10, 'ArbeitsplatzVEEtikettierung', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_FALetztesMHD', 8, 'FALetztesMHD', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_MengeHandelseinheitVEEtikettierung', 5, 'MengeHandelseinheitVEEtikettierung', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_FertigungsmengeAlt', 5, 'FertigungsmengeAlt', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_IstMengeGesamtFM', 5, 'IstMengeGesamtFM', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_IstVerfuegbarkeitBedarfsdecker', 1, 'IstVerfuegbarkeitBedarfsdecker', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_MDEAutoAnalgeDatum', 8, 'MDEAutoAnalgeDatum', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_MDEAutoAnlageCharge', 10, 'MDEAutoAnlageCharge', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_MDEAutoAnlageVerfallsdatum', 8, 'MDEAutoAnlageVerfallsdatum', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_Reihenfolge', 4, 'Reihenfolge', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_SollendterminInklPuffer', 8, 'SollendterminInklPuffer', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_SollstartterminInklPuffer', 8, 'SollstartterminInklPuffer', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_SourceBelID', 4, 'SourceBelID', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_Sperrstatus', 3, 'Sperrstatus', 255, -1, 0, 0, 0),
+    ('Fertigungsauftrag', 'USER_Standort', 10, 'Standort', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
-    ('PpsFaBelegePositionen', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0)
+    ('PpsFaBelegePositionen', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_IstPackstueck', 1, 'IstPackstueck', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_MitUnterAuftragZusammenfassen', 1, 'MitUnterAuftragZusammenfassen', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_RetrogradFertMengeAlt', 5, 'RetrogradFertMengeAlt', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_RetrogradMengeAlt', 5, 'RetrogradMengeAlt', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_RetrogradSollMengeAlt', 5, 'RetrogradSollMengeAlt', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_UebernahmeChargeInFertigartikel', 1, 'UebernahmeChargeInFertigartikel', 255, -1, 0, 0, 0),
+    ('PpsFaBelegePositionen', 'USER_UebernahmeSeriennummerInFertigartikel', 1, 'UebernahmeSeriennummerInFertigartikel', 255, -1, 0, 0, 0)
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('PpsArbeitsplaetze', 'USER_DruckerVEEtikettierung', 10, 'DruckerVEEtikettierung', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Adresse', 'USER_EmpfaengerExtern', 10, 'EmpfaengerExtern', 255, -1, 0, 0, 0),
+    ('Adresse', 'USER_ILN', 10, 'ILN', 255, -1, 0, 0, 0),
+    ('Adresse', 'USER_KundeVKPreis', 10, 'KundeVKPreis', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Lager', 'USER_ReservierungPps', 3, 'ReservierungPps', 255, -1, 0, 0, 0),
+    ('Lager', 'USER_ReservierungVerkauf', 3, 'ReservierungVerkauf', 255, -1, 0, 0, 0),
+    ('Lager', 'USER_Standort', 10, 'Standort', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('VKBeleg', 'USER_Abgangsort', 10, 'Abgangsort', 50, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_AnzahlVersandeinheiten', 4, 'AnzahlVersandeinheiten', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_AnzahlVersandeinheitenDezimal', 5, 'AnzahlVersandeinheitenDezimal', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_Bruttogewicht', 5, 'Bruttogewicht', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_EDIFACTR', 10, 'EDIFACTR', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_Fixtermin', 8, 'Fixtermin', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_IstPreisbasisLiefertermin', 1, 'IstPreisbasisLiefertermin', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_IstStaffelKonditionenAuto', 1, 'IstStaffelKonditionenAuto', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_IstSteuercodeByOL', 1, 'IstSteuercodeByOL', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_KondBasisWirksamBetrag', 5, 'KondBasisWirksamBetrag', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_Konditionsliste', 10, 'Konditionsliste', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_LadungstraegerJobID', 4, 'LadungstraegerJobID', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_MdeErfasser', 10, 'MdeErfasser', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_MdeKommissionierStatus', 3, 'MdeKommissionierStatus', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_Nettogewicht', 5, 'Nettogewicht', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_OCDate', 8, 'OCDate', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_Spedition', 10, 'Spedition', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_Standort', 10, 'Standort', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_VerfuegbarkeitWarnung', 10, 'VerfuegbarkeitWarnung', 255, -1, 0, 0, 0),
+    ('VKBeleg', 'USER_VerleihJobID', 4, 'VerleihJobID', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('VKBelegPosition', 'USER_AnzahlVersandeinheiten', 4, 'AnzahlVersandeinheiten', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_AnzahlVersandeinheitenDezimal', 5, 'AnzahlVersandeinheitenDezimal', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_Bruttogewicht', 5, 'Bruttogewicht', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_ColliAnzahl', 5, 'ColliAnzahl', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_Fertigungmenge', 5, 'Fertigungmenge', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_Fertigungvariante', 10, 'Fertigungvariante', 20, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_Fixtermin', 8, 'Fixtermin', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_GesamtpreisInternEwFibu', 5, 'GesamtpreisInternEwFibu', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KondEinzelPreis', 5, 'KondEinzelPreis', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KonditionenBetrag', 5, 'KonditionenBetrag', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KonditionenBetragNichtWirksam', 5, 'KonditionenBetragNichtWirksam', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KonditionenSatz', 5, 'KonditionenSatz', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KonditionenSatzNichtWirksam', 5, 'KonditionenSatzNichtWirksam', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KonditionUnterdruecken', 1, 'KonditionUnterdruecken', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KondOriginalPreis', 5, 'KondOriginalPreis', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KondOriginalPreisManuell', 1, 'KondOriginalPreisManuell', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_KondOriginalRabatt', 5, 'KondOriginalRabatt', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_LieferterminUrsprung', 8, 'LieferterminUrsprung', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_MengeVP', 5, 'MengeVP', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_Nettogewicht', 5, 'Nettogewicht', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_OCDate', 8, 'OCDate', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_PalettenLadungstraeger', 10, 'PalettenLadungstraeger', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_PalettenLadungstraegerLange', 10, 'PalettenLadungstraegerLange', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_ReferenzBelPosID', 4, 'ReferenzBelPosID', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_VerfuegbarkeitIstFehler', 1, 'VerfuegbarkeitIstFehler', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_VerleihBuchungID', 4, 'VerleihBuchungID', 255, -1, 0, 0, 0),
+    ('VKBelegPosition', 'USER_ZusatzKostenGesamtEW', 5, 'ZusatzKostenGesamtEW', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('EKBelegPosition', 'USER_ColliAnzahl', 5, 'ColliAnzahl', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_GesamtpreisInternEwFibu', 5, 'GesamtpreisInternEwFibu', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_LieferterminUrsprung', 8, 'LieferterminUrsprung', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_MengeVP', 5, 'MengeVP', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ReferenzBelPosID', 4, 'ReferenzBelPosID', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_UrsprungsID', 4, 'UrsprungsID', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_VerleihBuchungID', 4, 'VerleihBuchungID', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ZubehoerID', 4, 'ZubehoerID', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ZubehoerKennung', 3, 'ZubehoerKennung', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ZubehoerText', 10, 'ZubehoerText', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ZubehoerTextHTML', 10, 'ZubehoerTextHTML', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ZubehoerTextRTF', 10, 'ZubehoerTextRTF', 255, -1, 0, 0, 0),
+    ('EKBelegPosition', 'USER_ZusatzKostenGesamtEW', 5, 'ZusatzKostenGesamtEW', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Inventur', 'USER_MDEInventurmethode', 3, 'MDEInventurmethode', 255, -1, 0, 0, 0),
+    ('Inventur', 'USER_OhneNVEBehandlung', 1, 'OhneNVEBehandlung', 255, -1, 0, 0, 0),
+    ('Inventur', 'USER_Standort', 10, 'Standort', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('Rahmenvertrag', 'USER_Standort', 10, 'Standort', 255, -1, 0, 0, 0),
+    ('Rahmenvertrag', 'USER_Zk1Betrag', 5, 'Zk1Betrag', 255, -1, 0, 0, 0),
+    ('Rahmenvertrag', 'USER_Zk1Kostenart', 10, 'Zk1Kostenart', 20, -1, 0, 0, 0),
+    ('Rahmenvertrag', 'USER_Zk1Prozentsatz', 5, 'Zk1Prozentsatz', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('abaPpsRueckmeldung', 'USER_BatchId', 4, 'BatchId', 255, -1, 0, 0, 0),
+    ('abaPpsRueckmeldung', 'USER_ErfassungsTyp', 3, 'ErfassungsTyp', 255, -1, 0, 0, 0),
+    ('abaPpsRueckmeldung', 'USER_IstRuesten', 1, 'IstRuesten', 255, -1, 0, 0, 0),
+    ('abaPpsRueckmeldung', 'USER_IstVerwendetInGesamtFM', 1, 'IstVerwendetInGesamtFM', 255, -1, 0, 0, 0),
+    ('abaPpsRueckmeldung', 'USER_IstZusatzVerbrauch', 1, 'IstZusatzVerbrauch', 255, -1, 0, 0, 0),
+    ('abaPpsRueckmeldung', 'USER_RueckmeldungArt', 3, 'RueckmeldungArt', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('ApplikatorPaletten', 'USER_IgnoreVerarbeiten', 1, 'IgnoreVerarbeiten', 255, -1, 0, 0, 0)
 GO
 CREATE TABLE USysPrinters (
     Bericht varchar(255) NOT NULL,
@@ -535,6 +749,8 @@ CREATE TABLE ELBELORArtikel (
     USER_SeriennummerMHDaufTagImMonat smallint NULL,
     USER_SeriennummerMHDSonderregel varchar(255) NULL,
     USER_MitReservierungVK smallint NULL,
+    USER_ErwDruckChargendokErforderlich smallint NULL,
+    USER_Qualitaetssicherungszeit smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Artikelnummer)
 )
@@ -599,6 +815,7 @@ CREATE TABLE ELBELORArtikelVarianten (
     USER_GewichtVPBrutto decimal(21,8) NULL,
     USER_MengeVerfuegbarHeute decimal(21,8) NULL,
     USER_VerschiebungLieferterminDone datetime NULL,
+    USER_Produktionsvorlaufzeit smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Mandant, Artikelnummer, AuspraegungID)
 )
@@ -919,6 +1136,9 @@ CREATE TABLE ELBELORVKBelege (
     USER_MdeKommissionierStatus smallint NULL,
     USER_Packfach varchar(255) NULL,
     USER_GelangenRueckerhalt smallint NULL,
+    USER_MdeErfasser varchar(255) NULL,
+    USER_VerfuegbarkeitWarnung varchar(255) NULL,
+    USER_EDIFACTR varchar(255) NULL,
     A0Anrede varchar(255) NULL,
     A0Name1 varchar(255) NULL,
     A0Name2 varchar(255) NULL,
@@ -945,6 +1165,8 @@ CREATE TABLE ELBELORVKBelegePositionen (
     USER_ZusatzKostenGesamtEW decimal(19,6) NULL,
     USER_GesamtpreisInternEwFibu decimal(19,6) NULL,
     USER_PalettenLadungstraegerLange varchar(255) NULL,
+    USER_Fertigungmenge decimal(21,8) NULL,
+    USER_VerfuegbarkeitIstFehler smallint NULL,
     PRIMARY KEY (Mandant, BelPosID)
 )
 GO
@@ -987,6 +1209,9 @@ CREATE TABLE ELBELORVKBelegarten (
     USER_ZusatzkostenRueckstellungenModus smallint NULL,
     USER_ZusatzkostenWirkung smallint NULL,
     USER_UebernahmeZusatzkostenVorbeleg smallint NULL,
+    USER_ChargenExport smallint NULL,
+    USER_MdeUebernahmeBearbeiterZielbeleg smallint NULL,
+    USER_MdeUebernahmeLieferterminZielbeleg smallint NULL,
     IstSammelbeleg smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
@@ -1052,6 +1277,7 @@ CREATE TABLE ELBELOREKBelege (
     Referenznummer varchar(255) NULL,
     USER_CharAnaLiefBewertungIgnore smallint NULL,
     USER_MdeKommissionierStatus smallint NULL,
+    USER_MdeErfasser varchar(255) NULL,
     A0Anrede varchar(255) NULL,
     A0Name1 varchar(255) NULL,
     A0Name2 varchar(255) NULL,
@@ -1099,6 +1325,8 @@ CREATE TABLE ELBELOREKBelegarten (
     USER_ZusatzkostenWirkung smallint NULL,
     USER_UebernahmeZusatzkostenVorbeleg smallint NULL,
     USER_abaMdeIstVersandVK smallint NULL,
+    USER_MdeUebernahmeBearbeiterZielbeleg smallint NULL,
+    USER_MdeUebernahmeLieferterminZielbeleg smallint NULL,
     IstSammelbeleg smallint NULL,
     [Timestamp] rowversion NULL,
     PRIMARY KEY (Kennzeichen)
@@ -1238,6 +1466,8 @@ CREATE TABLE ELBELORKontokorrent (
     USER_Crossdocking varchar(255) NULL,
     USER_LieferantenNR varchar(255) NULL,
     USER_Verbandskonto varchar(255) NULL,
+    USER_PdfExport smallint NULL,
+    USER_PalEtikettVkDrucken varchar(255) NULL,
     Versand varchar(255) NULL,
     Lieferbedingung varchar(255) NULL,
     Kreditlimit decimal(21,8) NULL,
@@ -1383,6 +1613,8 @@ CREATE TABLE ELBELORPpsFaBelege (
     USER_MDEAutoAnalgeDatum datetime NULL,
     USER_MDEAutoAnlageCharge varchar(255) NULL,
     USER_MDEAutoAnlageVerfallsdatum datetime NULL,
+    USER_SourceBelID int NULL,
+    USER_IstVerfuegbarkeitBedarfsdecker smallint NULL,
     PRIMARY KEY (BelID, Mandant)
 )
 GO

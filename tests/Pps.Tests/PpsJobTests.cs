@@ -75,7 +75,8 @@ namespace Pps.Tests
             }
         }
 
-        // CORE-41: on a feedback update its user fields are stored under the feedback's id; on deletion they go too.
+        // CORE-41: on a feedback update its user fields (the program's, class abaPpsRueckmeldung: capture type, batch id)
+        // are stored under the feedback's id; on deletion they go too.
         [Fact]
         public void RueckmeldungUserFields_UpdateDelete()
         {
@@ -87,11 +88,12 @@ namespace Pps.Tests
                 {
                     var rm = RueckmeldungProvider.CreateRueckmeldung(man, 1001, 1);
                     rm.RueckmeldungsHandle = 77;
-                    RueckmeldungUserFieldsData.Get(man, rm).UserDefinedFields["USER_Bemerkung"].Value = "Nacharbeit";
+                    rm.SetErfassungsTyp(man, RmErfassungsTyp.Retrograd);
+                    rm.SetBatchId(man, 9);
                     var bag = new ParameterBag();
                     bag.ObjectValues["Rueckmeldung"] = rm;
                     Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_UPDATE, new GarritixContextParameterBag(bag)));
-                    Assert.Equal("Nacharbeit", man.MainDevice.QueryFirstOrDefault<string>("select USER_Bemerkung from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
+                    Assert.Equal("2|9", man.MainDevice.QueryFirstOrDefault<string>("select USER_ErfassungsTyp || '|' || USER_BatchId from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
                     Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_LOESCHEN, new GarritixContextParameterBag(bag)));
                     Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
                 }

@@ -17,11 +17,6 @@ GO
 INSERT INTO ELBELORPpsRessourcenPositionen (Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position, RessourceTyp, RessourceNummer, AuspraegungID, Menge)
 VALUES (1, 'D-200', '1', 0, 1, 'MA', 'D-100', 0, 0.6)
 GO
-DELETE FROM USysClassFields WHERE Class = 'Rahmenvertrag' AND Field = 'USER_Standort'
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
- ('Rahmenvertrag', 'USER_Standort', 1, 'Standort', 255, -1, 0, 0, 0)
-GO
 -- DISPO-06: the location's default customer (the branch shop D-500) and the sales document kind "order confirmation"
 DELETE FROM ELBELORKontokorrent WHERE Mandant = 1 AND Kto = 'D-500'
 GO

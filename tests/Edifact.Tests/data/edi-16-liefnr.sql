@@ -5,4 +5,3 @@ INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, Aktiv
 UPDATE ELBELORAdressen SET Aktiv = -1 WHERE Mandant = 1 AND Adresse = 501;
 UPDATE ELBELORKontokorrent SET USER_LieferantenNR = 'L-0815' WHERE Mandant = 1 AND Kto = 'D10000';
 UPDATE ELBELORKontokorrent SET USER_LieferantenNR = 'L-4711' WHERE Mandant = 1 AND Kto = 'D10001';
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Kontokorrent', 'USER_LieferantenNR', 1, 'Lieferantennummer', 255, -1, 0, 0, 0);

@@ -1,10 +1,6 @@
 -- Seed for the conditions' GARRITIX and RealTimeData jobs (KOND-05, 06, 08 … 13), after konditionen-seed.sql: the user
 -- field "sort the conditions" of the document types (the service calls read it), the stored conditions of invoice
 -- 4801 removed (the document events store them anew), and the TAN counter of the conditions at 41.
-DELETE FROM USysClassFields WHERE Class = 'VKBelegart' AND Field = 'USER_IstKonditionenSortieren'
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_IstKonditionenSortieren', 3, 'Konditionen sortieren', 255, -1, 0, 0, 0)
-GO
 UPDATE ELBELORVKBelegarten SET USER_IstKonditionenSortieren = 0 WHERE Kennzeichen = 'VRE'
 GO
 DELETE FROM abaKondVKBelPos WHERE Mandant = 1 AND BelId = 4801

@@ -74,10 +74,6 @@ INSERT INTO ELBELORFestkonten (Mandant, Typ, AbPeriode, Kto) VALUES (1, 2, 0, '1
 GO
 INSERT INTO ELBELORFestkonten (Mandant, Typ, AbPeriode, Kto) VALUES (1, 3, 0, '')
 GO
-DELETE FROM USysClassFields WHERE Class = 'VKBelegart' AND Field = 'USER_IstKonditionenDrucken'
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_IstKonditionenDrucken', 3, 'Konditionen drucken', 255, -1, 0, 0, 0)
-GO
 DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VRE'
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, StatistikUmsatzWirkung, USER_IstStaffelKonditionenAuto, USER_IstKonditionenDrucken) VALUES ('VRE', 'Rechnung', 1, 0, -1)

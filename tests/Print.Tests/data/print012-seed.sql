@@ -49,10 +49,6 @@ INSERT INTO ELBELORDruckbelege (Druckbeleg, Typ, Report, PartnerId, LoesungId) V
 GO
 INSERT INTO ELBELORDruckbelege (Druckbeleg, Typ, Report, PartnerId, LoesungId) VALUES (1, 4100, 'Bestellung', 'Sage', 'Wawi')
 GO
-DELETE FROM USysClassFields WHERE Class = 'VKBelegart' AND Field = 'USER_ExportModus'
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_ExportModus', 2, 'ExportModus', 2, -1, 0, 0, 0)
-GO
 DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen = 'VFR'
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_ExportModus) VALUES ('VFR', 'Rechnung', 0)

@@ -1,7 +1,5 @@
 -- QS inspection protocol (087, RNZ-23): delivery notes (VVL) ask for a protocol (document type user field), offers (VVA) do
 -- not; K-100 is inspected (article user field); delivery note 7101 carries K-100 batch C1.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitQSPruefProtokoll', 4, 'MitQSPruefProtokoll', 0, -1, 0, 0, 0)
-GO
 DELETE FROM ELBELORVKBelegarten WHERE Kennzeichen IN ('VVL', 'VVA')
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_MitQSPruefProtokoll) VALUES ('VVL', 'Lieferschein', -1)

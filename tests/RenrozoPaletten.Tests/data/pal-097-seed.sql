@@ -10,8 +10,6 @@ GO
 -- RNZ-40: delivery note 7001 (pal-ladungstraeger-seed.sql) delivers 2 EURO (cause 1 = delivery).
 INSERT INTO abaVKLadungstraeger (Mandant, BelId, Ladungstraeger, Verursacher, Anzahl, Artikelnummer, Typ, AnzahlFaktor, Berechnungsart) VALUES (1, 7001, 'EURO', 1, 2, 'LT-EURO', 0, 1, 0)
 GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitLadungstraeger', 3, 'MitLadungstraeger', 255, -1, 0, 0, 0)
-GO
 UPDATE ELBELORVKBelegarten SET USER_MitLadungstraeger = -1 WHERE Kennzeichen = 'VLS'
 GO
 -- RNZ-40 service call: line 7101 of delivery note 7001 is an article line taken from bin 1.
@@ -21,8 +19,6 @@ INSERT INTO ELBELORVKBelegePositionenLager (Mandant, BelPosID, PlatzID, Menge, M
 GO
 -- RNZ-43: the names of the stock tracking events.
 INSERT INTO abaTrackingEventTyp (TrackingEventTyp, Bezeichnung, EventHauptIdBezeichnung, EventDetailiertIdBezeichnung) VALUES (1, 'Lager', 'Lagerjob', 'Lagerbuchung')
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitVersandeinheitenErfassung', 3, 'MitVersandeinheitenErfassung', 255, -1, 0, 0, 0)
 GO
 UPDATE ELBELORVKBelegarten SET USER_MitVersandeinheitenErfassung = -1 WHERE Kennzeichen = 'VLS'
 GO

@@ -1,8 +1,6 @@
 -- RNZ-37 load-carrier lending: the document's carrier job id (user field), the rental article LT-EURO of load carrier EURO,
 -- rental movement types issue/return, delivery note type VLS (rental movement 1) and delivery note 7001 of D10000 with
 -- pallet 340123450000001014 (one EURO) on its line 7101.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelege', 'USER_LadungstraegerJobID', 3, 'LadungstraegerJobID', 255, -1, 0, 0, 0)
-GO
 INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit, Chargenpflicht, USER_IstVerleihartikel) VALUES (1, 'LT-EURO', 'EURO', 'Europalette', 'Stk', 0, -1)
 GO
 INSERT INTO abaVerleihbewegungsarten (Mandant, Kennung, Bezeichnung, Wirkung, Optionen, Standardtext) VALUES (1, 1, 'Ausgabe', 1, 0, 'Ausgabe $1'), (1, 2, 'Rücknahme', 2, 0, 'Rücknahme $1')

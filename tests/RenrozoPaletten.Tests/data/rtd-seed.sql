@@ -1,7 +1,5 @@
 -- RENROZO macros (098): the sales document types VLF (with shipping units) and VSD (without), user field
 -- USER_MitVersandeinheiten; the pallet in stock of pal-seed.sql on transport unit NTE1. Load after pal-seed.sql.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('VKBelegart', 'USER_MitVersandeinheiten', 3, 'MitVersandeinheiten', 255, -1, 0, 0, 0)
-GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, USER_MitVersandeinheiten) VALUES ('VLF', -1)
 GO
 INSERT INTO ELBELORVKBelegarten (Kennzeichen, USER_MitVersandeinheiten) VALUES ('VSD', 0)

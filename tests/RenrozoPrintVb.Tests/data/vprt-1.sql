@@ -1,8 +1,5 @@
 -- Company 1 for the print data of pallets, load carriers and batches (140, VPRT-01). Ids and document numbers 7000–7999,
 -- articles 'PR-…'.
--- The article's analysis certificate flag that the batch print reads, registered as a user field of class Artikel.
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) SELECT 'Artikel', 'USER_DruckAnalysezertifikat', 3, 'DruckAnalysezertifikat', 255, -1, 0, 0, 0 WHERE NOT EXISTS (SELECT 1 FROM USysClassFields WHERE Class = 'Artikel' AND Field = 'USER_DruckAnalysezertifikat')
-GO
 -- Customer D70000 (prints analysis certificates) and article PR-100 (Gouda 1 kg, base unit Stk, certificate flag 1).
 INSERT INTO ELBELORAdressen (Adresse, Mandant, Name1) VALUES (7001, 1, 'Feinkost Muster')
 GO

@@ -1,8 +1,6 @@
 -- SCALE-16…22 / TASK-17, TASK-18: checkweigher (VerpackV) of scale 3 for production order FA 2001 (article 4711).
 -- Scale 3: Mettler stand-in on 127.0.0.1:4713, transfer folder and FTP folder set below (tests point them at their own
 -- folder and FTP stand-in port with UPDATE abaWaage).
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('FaBelege', 'USER_ChargePalVorlage', 1, 'ChargePalVorlage', 50, -1, 0, 0, 0)
-GO
 DELETE FROM ELBELORArtikel WHERE Mandant = 1 AND Artikelnummer IN ('4711', 'X-1')
 GO
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, DezimalstellenBasis, Lagermengeneinheit, DezimalstellenLager, UmrechnungsFaktorLME, Lagerfuehrung, Lagerplatzzuordnung, Chargenpflicht, Nachweispflicht, PlatzID, Entnahmeverfahren, Aktiv, IstFertigungsartikel)

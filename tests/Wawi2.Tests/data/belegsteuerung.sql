@@ -37,17 +37,9 @@ UPDATE ELBELORVKBelege SET Liefertermin = NULL WHERE Mandant = 1 AND BelID = 2
 GO
 UPDATE ELBELORVKBelegarten SET USER_UebernahmeLieferterminAusVorbeleg = -1, USER_UebernahmeWkzAusVorbeleg = -1 WHERE Kennzeichen = 'VVL'
 GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
-VALUES ('VKBelegart', 'USER_UebernahmeLieferterminAusVorbeleg', 2, 'Liefertermin aus Vorbeleg', 2, -1, 0, 0, 0),
-       ('VKBelegart', 'USER_UebernahmeWkzAusVorbeleg', 2, 'Währung aus Vorbeleg', 2, -1, 0, 0, 0)
-GO
 INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250207301, 0, '*', '4')
 GO
 UPDATE ELBELORVKBelegarten SET USER_UebernahmeZuschlagVorbeleg = 0
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
-VALUES ('VKBelegart', 'USER_UebernahmeZuschlagVorbeleg', 2, 'Zuschläge aus Vorbeleg', 2, -1, 0, 0, 0),
-       ('Kontokorrent', 'USER_UebernahmeZuschlagVorbeleg', 2, 'Zuschläge aus Vorbeleg', 2, -1, 0, 0, 0)
 GO
 -- BST-02: a purchase order (EK BelID 1, A-100 x 48) whose article heads an accessory group (user field USER_ZubehoerKennung
 -- 1024) with one automatic accessory: K-1 (carton), one per started 12 pieces (factor 1/12, rounded up), manual price 0.40.
@@ -72,8 +64,6 @@ INSERT INTO ELBELORArtikelZubehoer (ZubehoerID, Mandant, UrsprungsArt, Ursprungs
 VALUES (1, 1, 0, 'A-100', 0, 0, 'K-1', 0, -1, 2, 0.0833333, 'Stk', 1, 0.40, 0)
 GO
 UPDATE ELBELOREKBelegarten SET USER_AutoZubehoer = -1 WHERE Kennzeichen = 'EEB'
-GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('EKBelegart', 'USER_AutoZubehoer', 2, 'Zubehör automatisch', 2, -1, 0, 0, 0)
 GO
 UPDATE ELBELOREKBelegePositionen SET USER_UrsprungsID = 301, USER_ZubehoerID = 0, USER_ZubehoerKennung = 1024, USER_ZubehoerText = '', USER_ZubehoerTextHTML = '', USER_ZubehoerTextRTF = '' WHERE Mandant = 1 AND BelPosID = 301
 GO

@@ -5,8 +5,3 @@ GO
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Basismengeneinheit, Verkaufsmengeneinheit, UmrechnungsfaktorVK, Aktiv, USER_IstVerleihartikel, USER_VerleihungPartiepflicht)
 VALUES ('PAL-1', 1, 'Europalette', 'Stk', 'Stk', 1, -1, -1, -1), ('A-100', 1, 'Schraube M8', 'Stk', 'Stk', 1, -1, 0, 0)
 GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode)
-VALUES ('VKBelegart', 'USER_VerleihBewegungsartKennung', 2, 'Verleih-Bewegungsart', 2, -1, 0, 0, 0),
-       ('Artikel', 'USER_IstVerleihartikel', 2, 'Verleihartikel', 2, -1, 0, 0, 0),
-       ('Artikel', 'USER_VerleihungPartiepflicht', 2, 'Verleihung Partiepflicht', 2, -1, 0, 0, 0)
-GO
