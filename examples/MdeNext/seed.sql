@@ -152,7 +152,5 @@ GO
 INSERT INTO abaMengeneinheiten (ME, IstGewichtseinheit, Umrechungsfaktor) VALUES ('Krt', 0, 1)
 GO
 -- the ERP user field the app shows as memo of an article (PositionInfoMemoViewModel reads it)
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('Artikel', 'USER_MdeMemo', 12, 'MDE-Memo', 255, -1, 0, 0, 0)
-GO
 UPDATE ELBELORArtikel SET Lagerfuehrung = -1 WHERE Mandant = 1 AND Artikelnummer = 'A-100'
 GO

@@ -184,12 +184,11 @@ namespace Chargenkosten.Tests
             }
         }
 
-        /// <summary>A company with FA 5002 and the sales lines of its batch P-2 (chk-vk-seed.sql; the lines' MittlererEK and Roherloes
-        /// from chk-erpschema.sql until ErpSchema.sql holds them).</summary>
+        /// <summary>A company with FA 5002 and the sales lines of its batch P-2 (chk-vk-seed.sql).</summary>
         private static string NewSalesDatabase()
         {
             var file = NewFaDatabase();
-            HostSession.Seed(file, new[] { "chk-erpschema.sql", "chk-vk-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)));
+            HostSession.Seed(file, new[] { "chk-vk-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)));
             return file;
         }
 

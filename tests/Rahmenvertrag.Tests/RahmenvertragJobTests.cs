@@ -38,12 +38,12 @@ namespace Rahmenvertrag.Tests
             }
         }
 
-        // CORE-44 with ZK-06: the contract class carries 108's registered cost user fields (zk-userfields.sql); the README's start
+        // CORE-44 with ZK-06: the contract class carries 108's registered cost user fields (ErpSchema.sql); the README's start
         // (host runner: CreateRahmenvertraege, then InsertBelege) stores both contracts, their user fields empty.
         [Fact]
         public void Rahmenvertrag_InsertWithRegisteredUserFields()
         {
-            var db = TestHost.NewFile(Seed, "zk-userfields.sql");
+            var db = TestHost.NewFile(Seed);
             var output = TestHost.Run(db, "--plugin", typeof(RahmenvertragManager).Assembly.Location, "invoke", "belnetor.Sage100.Integration.Rahmenvertrag.RahmenvertragManager.CreateRahmenvertraege",
                 "{Kto=D10000;Typ=VK;Artikelnummer=S-400;Rahmenmenge=200;Rahmenpreis=0.15;Aktiv=true},{Kto=K70000;Typ=EK;Artikelnummer=S-400;Rahmenmenge=100;Rahmenpreis=0.1;Aktiv=true}",
                 "--then", "belnetor.Sage100.Integration.Rahmenvertrag.RahmenvertragManager.InsertBelege", "$1", "false");
