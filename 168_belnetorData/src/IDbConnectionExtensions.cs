@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.Linq;
 using Dapper;
 
 namespace belnetor.Data;
@@ -122,7 +123,8 @@ public static class IDbConnectionExtensions
 
     /// <summary>
     /// Null items are skipped. Entities with user-defined fields are bound through their dynamic
-    /// parameters.
+    /// parameters; the fields registered for their class that they do not hold are NULL, as the
+    /// statements name them all.
     /// </summary>
     private static void Execute(IDbConnection conn, IDbTransaction trans, string statement, object item)
     {
@@ -133,7 +135,7 @@ public static class IDbConnectionExtensions
             if (item == null) { return; }
             if (item is UserDefinedFieldEntityBase dapperAbaObjectBase)
             {
-                conn.Execute(statement, dapperAbaObjectBase.GetDynamicParameters(null), trans);
+                conn.Execute(statement, dapperAbaObjectBase.GetDynamicParameters(UserDefinedFieldsProvider.Get(conn, trans, dapperAbaObjectBase.UserDefinedFieldsClassName).ToDictionary(f => f.Field, f => (object)null)), trans);
             }
             else
             {

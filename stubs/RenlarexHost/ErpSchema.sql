@@ -63,8 +63,8 @@ GO
 -- The user fields of the add-on that its code reads, as it registers them when it is set up (USysClassFields; the columns
 -- are in the CREATE TABLEs of this file, those of the add-on's own tables in the module sql that creates them: serial
 -- numbers 109 abaSeriennummern, feedback 034 abaPpsRueckmeldungenUserFields, label applicator 094
--- abaPalEtiApplikatorPaletten). The class is the one the code reads the field for; the type is the one
--- the code reads and writes (1 flag, 3 short, 4 integer, 5 decimal, 8 date, 10 text, 12 memo).
+-- abaPalEtiApplikatorPaletten, MDE lines 160 abaMdeBelegePositionen). The class is the one the code reads the field for;
+-- the type is the one the code reads and writes (1 flag, 3 short, 4 integer, 5 decimal, 8 date, 10 text, 12 memo).
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('Charge', 'USER_EK', 5, 'EK', 255, -1, 0, 0, 0),
     ('Charge', 'USER_KostenArbeitsplatz', 5, 'KostenArbeitsplatz', 255, -1, 0, 0, 0),
@@ -461,6 +461,10 @@ INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Lo
 GO
 INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
     ('ApplikatorPaletten', 'USER_IgnoreVerarbeiten', 1, 'IgnoreVerarbeiten', 255, -1, 0, 0, 0)
+GO
+INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES
+    ('MDE-Belegposition', 'USER_ColliAnzahl', 4, 'ColliAnzahl', 255, -1, 0, 0, 0),
+    ('MDE-Belegposition', 'USER_KommissionierPrio', 3, 'KommissionierPrio', 255, -1, 0, 0, 0)
 GO
 CREATE TABLE USysPrinters (
     Bericht varchar(255) NOT NULL,

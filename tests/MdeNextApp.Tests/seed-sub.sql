@@ -58,8 +58,6 @@ GO
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, NachweispflichtModus, PalInPalWirkung, MengenVorschlagModus)
 VALUES ('SUBPAL', 'Entnahme Palette', -1, -1, 0, -1, NULL, 3, 0, 0, 0, 4, 0)
 GO
-INSERT INTO USysClassFields (Class, Field, Type, Description, Size, Nullable, Locked, Readonly, ComboBoxMode) VALUES ('MDE-Belegposition', 'USER_ColliAnzahl', 4, 'ColliAnzahl', 255, -1, 0, 0, 0)
-GO
 INSERT INTO abaMengeneinheiten (ME, IstGewichtseinheit, Umrechungsfaktor) SELECT 'kg', -1, 1 WHERE NOT EXISTS (SELECT 1 FROM abaMengeneinheiten WHERE ME = 'kg')
 GO
 INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, UmrechnungsfaktorVK, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv, USER_MengeArtColli)

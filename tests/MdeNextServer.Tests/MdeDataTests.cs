@@ -35,6 +35,29 @@ public class MdeDataTests(ServerFixture server)
     }
 
     [Fact]
+    public async Task The_registered_user_fields_of_the_lines_are_saved_and_those_a_line_does_not_hold_are_empty()
+    {
+        // The program registers USER_ColliAnzahl and USER_KommissionierPrio for class MDE-Belegposition (ErpSchema.sql).
+        var colli = new { Type = "LongInteger", Field = "USER_ColliAnzahl", Value = 2 };
+        var beleg = new
+        {
+            Mandant = 1, MachineID = "DEV4", SessionID = 7, MdeBelID = 5006L, MdeBelegkennzeichen = "WE", MdeErfasser = "mde1", IstSollBeleg = 0,
+            Positionen = new object[]
+            {
+                new { Mandant = 1, MdeBelPosID = 1, Artikelnummer = "A-100", AuspraegungID = 0, Menge = 3m, MengeBasis = 3m, UserDefinedFields = new[] { colli } },
+                new { Mandant = 1, MdeBelPosID = 2, Artikelnummer = "A-100", AuspraegungID = 0, Menge = 1m, MengeBasis = 1m, UserDefinedFields = Array.Empty<object>() },
+            }
+        };
+        (await server.Client.PostAsJsonAsync($"api/MdeData/savebeleg/{ServerFixture.Conn}?mode=0&sperrMode=0", beleg)).EnsureSuccessStatusCode();
+
+        using var conn = server.Connection.GetDbConnection();
+        conn.Open();
+        using var cmd = conn.CreateCommand();
+        cmd.CommandText = "select group_concat(Menge || ':' || ifnull(USER_ColliAnzahl, '-') || ':' || ifnull(USER_KommissionierPrio, '-'), ' ') from abaMdeBelegePositionen where MachineID = 'DEV4' and MdeBelID = 5006";
+        Assert.Equal("3:2:- 1:-:-", (string)cmd.ExecuteScalar());
+    }
+
+    [Fact]
     public async Task A_position_is_added_to_a_document_and_deleted_again_without_its_header()
     {
         var position = new { Mandant = 1, MachineID = "SERVER", SessionID = 1, MdeBelID = 1001L, MdeBelPosID = 3, Artikelnummer = "A-100", AuspraegungID = 0, Menge = 1m, MengeBasis = 1m };
