@@ -320,7 +320,9 @@ CREATE TABLE abaMdeHistorieBelPos (
     MengeBasisNKS smallint NULL,
     InBearbeitung varchar(255) NULL,
     SperrStatus smallint NULL,
-    ScanValue varchar(255) NULL
+    ScanValue varchar(255) NULL,
+    USER_ColliAnzahl int NULL,
+    USER_KommissionierPrio int NULL
 )
 GO
 CREATE TABLE abaMdeArchivBelPos (
@@ -383,7 +385,9 @@ CREATE TABLE abaMdeArchivBelPos (
     MengeBasisNKS smallint NULL,
     InBearbeitung varchar(255) NULL,
     SperrStatus smallint NULL,
-    ScanValue varchar(255) NULL
+    ScanValue varchar(255) NULL,
+    USER_ColliAnzahl int NULL,
+    USER_KommissionierPrio int NULL
 )
 GO
 CREATE TABLE abaMdeHistorieBelPosEigenschaften (
