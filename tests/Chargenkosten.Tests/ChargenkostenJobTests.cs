@@ -188,7 +188,7 @@ namespace Chargenkosten.Tests
         private static string NewSalesDatabase()
         {
             var file = NewFaDatabase();
-            HostSession.Seed(file, new[] { "chk-vk-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)));
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "chk-vk-seed.sql") });
             return file;
         }
 

@@ -75,8 +75,8 @@ namespace Pps.Tests
             }
         }
 
-        // CORE-41: on a feedback update its user fields (the program's, class abaPpsRueckmeldung: capture type, batch id)
-        // are stored under the feedback's id; on deletion they go too.
+        // CORE-41: on a feedback update its user fields (the program's, class abaPpsRueckmeldung: capture type, batch id, and
+        // the stored readjustment flag) are stored under the feedback's id; on deletion they go too.
         [Fact]
         public void RueckmeldungUserFields_UpdateDelete()
         {
@@ -88,12 +88,14 @@ namespace Pps.Tests
                 {
                     var rm = RueckmeldungProvider.CreateRueckmeldung(man, 1001, 1);
                     rm.RueckmeldungsHandle = 77;
+                    // the readjustment flag, as 015's material usage writes it to the stored row (VMDE-08)
+                    man.MainDevice.Execute("insert into abaPpsRueckmeldungenUserFields (Mandant, RueckmeldungID, BatchID, USER_Nachstellung) values (1, 77, @b, -1)", new { b = rm.BatchHandle });
                     rm.SetErfassungsTyp(man, RmErfassungsTyp.Retrograd);
                     rm.SetBatchId(man, 9);
                     var bag = new ParameterBag();
                     bag.ObjectValues["Rueckmeldung"] = rm;
                     Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_UPDATE, new GarritixContextParameterBag(bag)));
-                    Assert.Equal("2|9", man.MainDevice.QueryFirstOrDefault<string>("select USER_ErfassungsTyp || '|' || USER_BatchId from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
+                    Assert.Equal("2|9|-1", man.MainDevice.QueryFirstOrDefault<string>("select USER_ErfassungsTyp || '|' || USER_BatchId || '|' || USER_Nachstellung from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
                     Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_LOESCHEN, new GarritixContextParameterBag(bag)));
                     Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
                 }
