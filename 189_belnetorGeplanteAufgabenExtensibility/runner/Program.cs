@@ -13,7 +13,8 @@ namespace belnetor.GeplanteAufgaben.Runner
     /// Starts scheduled tasks the way the task scheduler does:
     ///   list                             the task keys found in the assemblies beside the runner
     ///   run KEY ["Name:=Wert;..."]       runs the task KEY with that parameter string on a Mandant
-    ///                                    opened by the ERP host stand-in (options as the host's:
+    ///                                    opened by the ERP host stand-in with the base add-on's (029's)
+    ///                                    handler loaded (options as the host's:
     ///                                    --db file, --mandant n, --user name, --seed file.sql ...),
     ///                                    printing each progress report and the outcome
     ///   --global file.db                 first makes that database the global (configuration)
@@ -58,6 +59,8 @@ namespace belnetor.GeplanteAufgaben.Runner
 
             string key = rest[1];
             string parameter = rest.Count > 2 ? rest[2] : "";
+            // the ERP opens every company with its base add-on (029) loaded: its handler sets up Dapper on the open
+            HostSession.LoadPlugins(new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.Sage100.Integration.dll") });
             using (var man = HostSession.Open(db, mandant, seeds, user))
             {
                 if (global != null)
