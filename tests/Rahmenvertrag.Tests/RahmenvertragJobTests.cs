@@ -39,16 +39,18 @@ namespace Rahmenvertrag.Tests
         }
 
         // CORE-44 with ZK-06: the contract class carries 108's registered cost user fields (ErpSchema.sql); the README's start
-        // (host runner: CreateRahmenvertraege, then InsertBelege) stores both contracts, their user fields empty.
+        // (host runner with 029's and 036's DLLs: CreateRahmenvertraege, then InsertBelege) stores both contracts active (the
+        // ERP's -1, as 029's company-open handler makes Dapper write true), their user fields empty.
         [Fact]
         public void Rahmenvertrag_InsertWithRegisteredUserFields()
         {
             var db = TestHost.NewFile(Seed);
-            var output = TestHost.Run(db, "--plugin", typeof(RahmenvertragManager).Assembly.Location, "invoke", "belnetor.Sage100.Integration.Rahmenvertrag.RahmenvertragManager.CreateRahmenvertraege",
+            var output = TestHost.Run(db, "--plugin", typeof(belnetor.Sage100.Integration.GARRITIX.GarritixHandler).Assembly.Location,
+                "--plugin", typeof(RahmenvertragManager).Assembly.Location, "invoke", "belnetor.Sage100.Integration.Rahmenvertrag.RahmenvertragManager.CreateRahmenvertraege",
                 "{Kto=D10000;Typ=VK;Artikelnummer=S-400;Rahmenmenge=200;Rahmenpreis=0.15;Aktiv=true},{Kto=K70000;Typ=EK;Artikelnummer=S-400;Rahmenmenge=100;Rahmenpreis=0.1;Aktiv=true}",
                 "--then", "belnetor.Sage100.Integration.Rahmenvertrag.RahmenvertragManager.InsertBelege", "$1", "false");
             Assert.Contains("rc=0", output);
-            Assert.Equal(2, TestHost.Scalar<int>(db, "select count(*) from ELBELORRahmenvertrag where Id <> 900 and USER_Zk1Kostenart is null and USER_Zk1Betrag is null"));
+            Assert.Equal(2, TestHost.Scalar<int>(db, "select count(*) from ELBELORRahmenvertrag where Id <> 900 and Aktiv = -1 and USER_Zk1Kostenart is null and USER_Zk1Betrag is null"));
         }
 
         // 036 rules: a contract without quantity makes no document; a contract for an unknown account is reported on the
