@@ -44,6 +44,9 @@ namespace AppServer
                 }
             }
             if (connection != null) AddConnection(connection, mandant, user);
+            // the plug-ins open their companies through the ERP's engine, which opens every company with the base add-on
+            // 029: its handler (vl_AfterOpenMandant) makes Dapper write the ERP's booleans (-1/0)
+            Bootstrap.BoostrapDapper();
 
             var builder = new ContainerBuilder();
             foreach (var bootstrapper in Bootstrappers(plugins))

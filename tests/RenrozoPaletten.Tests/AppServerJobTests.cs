@@ -67,7 +67,8 @@ namespace RenrozoPaletten.Tests
             using (var man = PalDatabase.Open(file))
             {
                 var dev = man.MainDevice;
-                Assert.Equal(1, dev.ExecuteScalar<int>("select count(*) from abaPaletten where ProdAuftragNr = 5001 and MaschinenNr = 'AP07'", null));
+                // active as the code reads it (true is -1)
+                Assert.Equal(1, dev.ExecuteScalar<int>("select count(*) from abaPaletten where ProdAuftragNr = 5001 and MaschinenNr = 'AP07' and Aktiv = -1", null));
                 Assert.Equal(24m, dev.ExecuteScalar<decimal>("select pp.MengeBasis from abaPalettenPos pp join abaPaletten p on p.Versandeinheit = pp.Versandeinheit where p.ProdAuftragNr = 5001 and p.MaschinenNr = 'AP07'", null));
                 // its print job holds the unit's batch (print batch rows with job and id)
                 Assert.Equal(24m, dev.ExecuteScalar<decimal>("select c.Menge from abaDruckPalettenPosChargen c join abaPaletten p on p.Versandeinheit = c.Versandeinheit where p.ProdAuftragNr = 5001 and p.MaschinenNr = 'AP07' and c.DruckJobId > 0", null));
