@@ -28,6 +28,10 @@ namespace ErwDruck.Tests
             return file;
         }
 
-        public static Mandant Open(string file = null) => HostSession.Open(file ?? NewFile(), 1, null, HostSession.DefaultUser);
+        public static Mandant Open(string file = null)
+        {
+            belnetor.Shared.Data.Bootstrap.BoostrapDapper(); // the ERP's booleans (-1/0), as 029's handler registers them on company open
+            return HostSession.Open(file ?? NewFile(), 1, null, HostSession.DefaultUser);
+        }
     }
 }

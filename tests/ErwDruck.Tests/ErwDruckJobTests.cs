@@ -109,7 +109,7 @@ namespace ErwDruck.Tests
                     Assert.Equal("belege@firma.test", (string)mail.MailFrom);
                     Assert.Equal("Ihre Auftragsbestätigung 2026-5001", (string)mail.MailSubject);
                     Assert.StartsWith("anbei Ihre Auftragsbestätigung 2026-5001.", (string)mail.MailBody);
-                    Assert.Equal(1L, (long)mail.IstGesendet);
+                    Assert.Equal(-1L, (long)mail.IstGesendet);
                     Assert.Equal(-1L, (long)Queue(man).IstEmailVersendet);
                     var sent = File.ReadAllText(Directory.GetFiles(dir).Single());
                     Assert.Contains("To: einkauf@berger.test", sent);

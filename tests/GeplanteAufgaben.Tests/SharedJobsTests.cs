@@ -39,8 +39,11 @@ namespace GeplanteAufgaben.Tests
             Directory.Delete(_dir, true);
         }
 
-        private Mandant Open(string seed) =>
-            HostSession.Open(Path.Combine(_dir, "erp.db"), 123, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", seed) });
+        private Mandant Open(string seed)
+        {
+            Bootstrap.BoostrapDapper(); // the ERP's booleans (-1/0), as 029's handler registers them on company open
+            return HostSession.Open(Path.Combine(_dir, "erp.db"), 123, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", seed) });
+        }
 
         private void Run(Mandant man, string key, string parameter) =>
             _catalog.Run(key, parameter, man, man.Id, man.MainDevice.ConnectionAdoNet.RealConnection, CancellationToken.None, null);
@@ -77,7 +80,7 @@ namespace GeplanteAufgaben.Tests
                 Assert.Contains("Subject: Belegfreigabe: Kommissionierlager", mail);
                 Assert.Contains("Bitte Lager 4 auffuellen; Verursacher: sa (E-Mail: erp@example.test)", mail);
                 var row = conn.QuerySingle("SELECT IstGesendet, IstFehlgeschlagen, GesendetDatum FROM abaMailVersand");
-                Assert.Equal(1, (int)row.IstGesendet);
+                Assert.Equal(-1, (int)row.IstGesendet);
                 Assert.Equal(0, (int)row.IstFehlgeschlagen);
                 Assert.NotNull(row.GesendetDatum);
             }
@@ -96,7 +99,7 @@ namespace GeplanteAufgaben.Tests
 
                 var row = conn.QuerySingle("SELECT IstGesendet, IstFehlgeschlagen, Meldungen FROM abaMailVersand");
                 Assert.Equal(0, (int)row.IstGesendet);
-                Assert.Equal(1, (int)row.IstFehlgeschlagen);
+                Assert.Equal(-1, (int)row.IstFehlgeschlagen);
                 Assert.False(string.IsNullOrEmpty((string)row.Meldungen));
             }
         }
