@@ -41,8 +41,9 @@ Public Module TestDatabase
 
     ''' <summary>The host runner on the file with 029's and 019's assemblies as plug-ins (the README's starts).</summary>
     Public Function RunHost(file As String, ParamArray command As String()) As Integer
+        Dim basis = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.Sage100.Integration.dll")
         Dim plugin = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.OfficeLine.Wawi.RENROZO.Paletten.dll")
-        Return RenlarexHost.Program.Main({"--db", file, "--plugin", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "belnetor.Sage100.Integration.dll"), "--plugin", plugin}.Concat(command).ToArray())
+        Return RenlarexHost.Program.Main({"--db", file, "--plugin", basis, "--plugin", plugin}.Concat(command).ToArray())
     End Function
 
 End Module
