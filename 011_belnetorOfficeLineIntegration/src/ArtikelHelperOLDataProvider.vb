@@ -35,6 +35,7 @@ Public Class ArtikelHelperOLDataProvider
             ' Read moves onto the first row, so the returned reader is already positioned on it
             ' and the caller must not call Read before using it.
             If Not rs.Read() Then
+                rs.Close()
                 errors.AppendError(25020, StringHelper.ReplaceString(My.Resources.ErrorArtikelNotFound, artikelnummer))
                 ' Not found and a failed query both report error 25020 and return Nothing.
                 Return Nothing
