@@ -274,7 +274,7 @@ Public Class BasicFunctions
     Public Shared Sub SendMail(ByVal man As Mandant, ByVal fromString As String, ByVal toString As String, ByVal ccString As String, ByVal subject As String, ByVal body As String, ByVal attachments As String, ByVal errors As ApplicationStateInfo)
 
         Try
-            Dim mail As New Net.Mail.MailMessage 'set the addresses
+            Using mail As New Net.Mail.MailMessage 'set the addresses
             ' An empty sender falls back to the current user's e-mail address in USysSecurityUser.
             If String.IsNullOrEmpty(fromString) Then
                 fromString = man.MainDevice.Lookup.GetString("EMail", "USysSecurityUser", String.Format("UserName = {0}", SqlStrings.ToSqlString(man.Benutzer.Name)))
@@ -314,8 +314,10 @@ Public Class BasicFunctions
             End If
 
             ' The SMTP host is fixed in the code, and the default port 25 is used.
-            Dim smtp As New Net.Mail.SmtpClient("exchange")
-            smtp.Send(mail)
+            Using smtp As New Net.Mail.SmtpClient("exchange")
+                smtp.Send(mail)
+            End Using
+            End Using
 
 
         Catch ex As Exception
@@ -480,7 +482,7 @@ Public Class BasicFunctions
                     ' Str always uses a period as decimal separator, whatever the culture, and
                     ' puts a leading space before non-negative numbers, e.g. Str(42) = " 42" and
                     ' Str(-3) = "-3".
-                    retVal = Str(ConversionHelper.ToBoolean(wert))
+                    retVal = If(ConversionHelper.ToBoolean(wert), "1", "0")
                 Case SqlServerTypes.SqlTinyint
                     retVal = Str(ConversionHelper.ToInt16(wert))
                 Case SqlServerTypes.SqlInt
