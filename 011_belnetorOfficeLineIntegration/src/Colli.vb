@@ -134,7 +134,7 @@ Public Class Colli
         If Not Decimal.Equals(c.Menge, _menge) Then Return False
 
         ' Chargen
-        If Not Object.Equals(c.Chargen, Me.Chargen) Then Return False
+        If Not Me.Chargen.Equals(c.Chargen) Then Return False
         c = Nothing
 
         Return True
@@ -235,7 +235,7 @@ Public Class ColliCollection
         If Count <> collis.Count Then Return False
 
         For Each c As Colli In Me
-            If Not c.Equals(Me(c.CollectionKey)) Then
+            If Not collis.Contains(c.CollectionKey) OrElse Not c.Equals(collis(c.CollectionKey)) Then
                 Return False
             End If
         Next
