@@ -50,6 +50,7 @@ Public Module BelegartExt
         Public Shared Function GetUserDefinedFields(man As Mandant, belegart As Belegart) As UserDefinedFieldCollection
             Dim className = getClassName(belegart)
             Dim userDefinedFields = man.UserDefinedFieldManager.GetUserDefinedFields(className)
+            If Not userDefinedFields.Any() Then Return userDefinedFields
 
             Dim sqlBuilder As New Text.StringBuilder
             sqlBuilder.AppendFormat("SELECT {0} ", String.Join(",", userDefinedFields.Select(Function(x) x.Name)))
