@@ -67,10 +67,10 @@ Public Class MengeCalculator
         If mengeart = ArtikelMengenart.Basis Then mengeBasis = menge
         ' The True flag is used for conversion into base units; GetMenge passes False for the
         ' reverse.
-        If mengeart = ArtikelMengenart.Lager Then mengeBasis = ArtikelMengen.Transform(menge, _umrechnungsfaktorLME, True, DezimalstellenLager, 0)
-        If mengeart = ArtikelMengenart.VK Then mengeBasis = ArtikelMengen.Transform(menge, _umrechnungsfaktorVK, True, DezimalstellenVK, 0)
+        If mengeart = ArtikelMengenart.Lager Then mengeBasis = ArtikelMengen.Transform(menge, UmrechnungsfaktorLME, True, DezimalstellenLager, 0)
+        If mengeart = ArtikelMengenart.VK Then mengeBasis = ArtikelMengen.Transform(menge, UmrechnungsfaktorVK, True, DezimalstellenVK, 0)
         ' Packaging units use the product of the sales and packaging factors, e.g. 2 × 6 gives 12.
-        If mengeart = ArtikelMengenart.VPVK Then mengeBasis = ArtikelMengen.Transform(menge, _umrechnungsfaktorVK * _umrechnungsfaktorVPVK, True, DezimalstellenVK, 0)
+        If mengeart = ArtikelMengenart.VPVK Then mengeBasis = ArtikelMengen.Transform(menge, UmrechnungsfaktorVK * UmrechnungsfaktorVPVK, True, DezimalstellenVK, 0)
 
         Return mengeBasis
     End Function
@@ -80,9 +80,9 @@ Public Class MengeCalculator
 
         ' Base units are returned unchanged, with no rounding to DezimalstellenBasis.
         If mengeart = ArtikelMengenart.Basis Then menge = mengeBasis
-        If mengeart = ArtikelMengenart.Lager Then menge = ArtikelMengen.Transform(mengeBasis, _umrechnungsfaktorLME, False, DezimalstellenLager, 0)
-        If mengeart = ArtikelMengenart.VK Then menge = ArtikelMengen.Transform(mengeBasis, _umrechnungsfaktorVK, False, DezimalstellenVK, 0)
-        If mengeart = ArtikelMengenart.VPVK Then menge = ArtikelMengen.Transform(mengeBasis, _umrechnungsfaktorVK * _umrechnungsfaktorVPVK, False, DezimalstellenVK, 0)
+        If mengeart = ArtikelMengenart.Lager Then menge = ArtikelMengen.Transform(mengeBasis, UmrechnungsfaktorLME, False, DezimalstellenLager, 0)
+        If mengeart = ArtikelMengenart.VK Then menge = ArtikelMengen.Transform(mengeBasis, UmrechnungsfaktorVK, False, DezimalstellenVK, 0)
+        If mengeart = ArtikelMengenart.VPVK Then menge = ArtikelMengen.Transform(mengeBasis, UmrechnungsfaktorVK * UmrechnungsfaktorVPVK, False, DezimalstellenVK, 0)
 
         Return menge
     End Function
