@@ -94,11 +94,11 @@ Public NotInheritable Class ObjectFactory
             Dim resolvedType As Type = ResolveType(typeString)
 
             ' The overload is chosen by its exact parameter types. Any failure, including a
-            ' missing method, returns Nothing.
+            ' missing method, is passed on to the caller.
             Dim resultTypeMethod As MethodInfo = resolvedType.GetMethod(targetMethod, types)
             Return resultTypeMethod.Invoke(Nothing, parameters)
         Catch ex As Exception
-            Return Nothing
+            Throw
         End Try
 
     End Function
