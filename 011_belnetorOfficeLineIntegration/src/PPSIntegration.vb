@@ -129,6 +129,7 @@ Public Class PPSIntegration
             rec.Dispose()
             Return result
         Catch ex As Exception
+            If rec IsNot Nothing Then rec.Dispose()
             Throw ex
         End Try
     End Function
@@ -388,10 +389,10 @@ Public Class PPSIntegration
                             newLagerpos = New LagerPosition
                             Renlarex.OfficeLine.Wawi.LagerEngine.BasicFunctions.CopyValuesLagerPosition(lagerPosition, newLagerpos)
 
-                            If chargen.Count > 0 Then
+                            If chargen IsNot Nothing AndAlso chargen.Count > 0 Then
                                 splitpos.HatChargen = True
                             End If
-                            If seriennummer.Count > 0 Then
+                            If seriennummer IsNot Nothing AndAlso seriennummer.Count > 0 Then
                                 splitpos.HatSeriennummer = True
                             End If
                             splitpos.Lagerplaetze.Add(newLagerpos)
@@ -712,9 +713,9 @@ Public Class PPSIntegration
         If lagerpos.Menge = 0 And lagerpos.MengeBasis <> 0 Then
             lagerpos.Menge = ArtikelMengen.Transform(lagerpos.MengeBasis, rm.UmrechnungsfaktorLme, False, rm.NksLager, 0)
         End If
-        LagerIntegration.SubstractLagerPositionCollection(rm.Lagerplaetze, lagerpos)
-        rm.Menge -= lagerpos.Menge
-        rm.MengeGut = rm.Menge - lagerpos.Menge
+        LagerIntegration.AddLagerPos(rm.Lagerplaetze, lagerpos)
+        rm.Menge += lagerpos.Menge
+        rm.MengeGut += lagerpos.Menge
     End Sub
 
     ''' <summary>
@@ -735,6 +736,7 @@ Public Class PPSIntegration
             ObjType = ObjectFactory.Create(progID)
         Catch e As Exception
             ObjType = Nothing
+            Throw
         End Try
         ret = CType(ObjType, IPpsGesamtFmRetrograd)
         ret.Create(man)
