@@ -223,7 +223,7 @@ Public Class ProtokollDataProvider
 
             ' The command runs on the main device connection of the given Mandant.
             With CType(man.MainDevice, Renlarex.OfficeLine.Data.GenericDevice).GenericConnection.CreateSqlStringCommand(sb.ToString)
-                If Not item.Saved Then .AppendInParameter("ID", GetType(Integer), item.Id)
+                If item.Saved Then .AppendInParameter("ID", GetType(Integer), item.Id)
                 .AppendInParameter("Mandant", GetType(Int16), CType(man, MandantBase).Id)
                 .AppendInParameter("ConnID", GetType(Int32), item.connId)
                 .AppendInParameter("ProtokollTyp", GetType(Int16), item.ProtokollTyp)
