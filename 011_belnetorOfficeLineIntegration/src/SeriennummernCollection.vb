@@ -86,8 +86,6 @@ Public Class SeriennummernCollection
                 ' The entry is wrapped without a Mandant.
                 Dim s As New Seriennummer(CType(Nothing, Renlarex.OfficeLine.Engine.Mandant), serNr)
                 MyBase.Add(s)
-            Else
-                Throw New OfficeLineException(String.Format(My.Resources.ErrorSerienNrAlreadyExists, serNr.Seriennummer))
             End If
         Next
 
