@@ -73,7 +73,7 @@ Public Class UserDefinedFieldDataHelper
 
             Case UserDefinedFieldType.Number
                 If userProperty.Value Is DBNull.Value Or userProperty.Value Is Nothing Then
-                    cmd.AppendInParameter(userProperty.Name, GetType(Int16), DBNull.Value)
+                    cmd.AppendInParameter(userProperty.Name, GetType(Int32), DBNull.Value)
                 Else
                     cmd.AppendInParameter(userProperty.Name, GetType(Int32), ConversionHelper.ToInt32(userProperty.Value))
                 End If
