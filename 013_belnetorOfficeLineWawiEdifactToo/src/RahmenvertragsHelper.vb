@@ -51,6 +51,10 @@ Public Class RahmenvertragsHelper
             keineZuordnungZeitraum,
             fehlertext)
 
+        If fehlertext <> String.Empty Then
+            belegPosition.DataServiceTransfer.RahmenvertragFehler = fehlertext
+        End If
+
         ' This is set before the eligibility check, so it reflects the lookup even for lines
         ' that are skipped below.
         belegPosition.DataServiceTransfer.RahmenvertragMoeglich = rahmenvertragGueltig
@@ -414,8 +418,13 @@ Public Class RahmenvertragsHelper
             Return besteht
         Catch ex As Exception
             ' Any failure is logged and returns False, with an inner message joined by "||".
-            ' ByRef outputs keep whatever was set before the exception.
+            ' ByRef outputs are reset so no partial lookup is used.
             TraceLog.LogException(ex)
+            rahmenvertragsHandle = 0
+            anzahlRahmenvertraegeGefunden = 0
+            ravGueltigExist = False
+            ravBeendetExist = False
+            ravAndererZeitraumExist = False
             fehler = ex.Message
             If ex.InnerException IsNot Nothing AndAlso Not String.IsNullOrEmpty(ex.InnerException.Message) Then
                 fehler = fehler & "||" & ex.InnerException.Message
