@@ -262,14 +262,15 @@ Partial Public Class clsMain
                     End If
 
                 End If
-                ' The recordset is closed and disposed only on this normal path. The error path
-                ' jumps past it.
+                ' The recordset is closed and disposed here on the normal path. The error path
+                ' releases it in the handler.
                 .Close()
                 .Dispose()
             End With
         End If
         Exit Function
 Err_sWert:
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         sWertabaVKPalettenPos = FeldnameInTabelle
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
@@ -307,6 +308,7 @@ Err_sWert:
         End If
         Exit Function
 Err_dWert:
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         dWertabaVKPalettenPos = 0
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
@@ -344,6 +346,7 @@ Err_dWert:
         Exit Function
 Err_dWert:
 
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         dWertPalette = 0
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
@@ -381,6 +384,7 @@ Err_dWert:
         Exit Function
 Err_sWert:
 
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         sWertabaVKPaletten = FeldnameInTabelle
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
@@ -418,6 +422,7 @@ Err_sWert:
         Exit Function
 Err_sWert:
 
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         sWertabaPaletten = FeldnameInTabelle
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
@@ -456,6 +461,7 @@ Err_sWert:
         Exit Function
 Err_sWert:
 
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         oWertabaVKPaletten = FeldnameInTabelle
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
@@ -494,6 +500,7 @@ Err_sWert:
         Exit Function
 Err_sWert:
 
+        If Rec2 IsNot Nothing Then Rec2.Dispose()
         oWertabaVKPalettenPos = FeldnameInTabelle
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
