@@ -251,6 +251,13 @@ Partial Public Class clsMain
         ' Kept only for the error message below.
         Dim oldMengeart As ArtikelMengenart = belPos.Mengenart
 
+        ' A manual price cannot be recalculated, so the position is rejected before any change.
+        If belPos.IstEinzelpreisManuell Then
+            Dim errMsg As String = $"Änderung der Mengeneinheit von {oldMengeart} in {mengeArt} für Position {belPos.Positionsnummer} nicht möglch." &
+                                   " Grund: Basismenge ist kein Vielfaches der erforderlichen Menge und der Einzelpreis ist geändert."
+            Throw New NotSupportedException(errMsg)
+        End If
+
         'Mengenart ändern und Mengeneinheit entsprechend setzen
         Select Case mengeArt
             Case ArtikelMengenart.ArtikelmengeBasismengeneinheit
@@ -278,14 +285,8 @@ Partial Public Class clsMain
             ' price is kept.
             belPos.RefreshArtikelpreis()
         Else
-            ' A manual price cannot be recalculated. At this point Mengenart and Basismenge have
-            ' already been changed, so the caller receives the position in its new state together
-            ' with the exception.
-            If belPos.IstEinzelpreisManuell Then
-                Dim errMsg As String = $"Änderung der Mengeneinheit von {oldMengeart} in {mengeArt} für Position {belPos.Positionsnummer} nicht möglch." &
-                                       " Grund: Basismenge ist kein Vielfaches der erforderlichen Menge und der Einzelpreis ist geändert."
-                Throw New NotSupportedException(errMsg)
-            End If
+            ' A manual price cannot be recalculated. That case is rejected above, before any
+            ' property is changed.
         End If
 
     End Sub
@@ -337,8 +338,8 @@ Partial Public Class clsMain
             'Palette
             Return CShort(ArtikelMengenart.ArtikelmengeVkVerpackungsmengeneinheit)
         Else
-            ' A failed database lookup also ends here, because EANNummerExists returns False on
-            ' any exception.
+            ' A failed database lookup does not end here, because EANNummerExists passes the
+            ' exception on.
             Return CShort(ArtikelMengenart.ArtikelmengeExtern)
         End If
 
@@ -534,8 +535,8 @@ Partial Public Class clsMain
     End Sub
 
     ''' <summary>
-    ''' Exceptions are swallowed and reported as "not found", so a database error cannot be told
-    ''' apart from a missing EAN.
+    ''' Exceptions are passed on to the caller, so a database error is not taken for a missing
+    ''' EAN.
     ''' </summary>
     Private Function EANNummerExists(ByVal man As Mandant, ByVal field As String, ByVal table As String, ByVal value As String) As Boolean
 
@@ -549,13 +550,13 @@ Partial Public Class clsMain
                 Return False
             End If
         Catch ex As Exception
-            Return False
+            Throw
         End Try
 
     End Function
 
     ''' <summary>
-    ''' Returns "" when the lookup fails, and also when auspraegungId is negative and no
+    ''' Exceptions from the lookup are passed on. Returns "" when auspraegungId is negative and no
     ''' AuspraegungID filter is applied.
     ''' </summary>
     Private Function GetEANNummer(ByVal man As Mandant, ByVal field As String, ByVal table As String, ByVal artikelnummer As String, ByVal auspraegungId As Long) As String
@@ -573,6 +574,7 @@ Partial Public Class clsMain
 
             Return man.MainDevice.GenericConnection.Lookup.GetString(field, $"{table} with (Readuncommitted)", sb.ToString)
         Catch ex As Exception
+            Throw
         End Try
 
         Return ""
