@@ -120,6 +120,7 @@ Partial Public Class clsMain
         ' 765–767, Kopftext/FussText/Langtext/Dimensionstext before their numbered parts).
         Sql = "select * from EDI1" & EDIBelegart & "SA  WITH(Readuncommitted) where sa = " & SqlStrings.ToSqlString(Tabellenname) & " and Version = " & version & " order by FeldID"
         _mRsZeile = Engine.Mandant.MainDevice.GenericConnection.OpenRecordset(Sql, False)
+        Try
 
         ' RecordCount is read only after MoveLast so that it covers all rows. With no rows,
         ' the EOF check skips the move, the count is 0, and the record is returned as spaces.
@@ -865,7 +866,7 @@ Partial Public Class clsMain
                                             Case UCase("Fixtermin")
                                                 _khkwert = GetLiefertermin(beleg, Nothing, True)
                                             Case UCase("FixterminWoche")
-                                                _khkwert = GetLiefertermin(beleg, Nothing, True)
+                                                _khkwert = GetLieferwoche(beleg, Nothing, True)
                                             Case UCase("Liefertermin")
                                                 _khkwert = GetLiefertermin(beleg, Nothing, False)
                                             Case UCase("LieferWoche")
@@ -1367,7 +1368,7 @@ Partial Public Class clsMain
                                                             _khkwert = dWertUserFeldArtikelstamm(_pos.Artikelnummer, _mUSER_FeldnameInTabelle)
                                                         End If
                                                     End If
-                                                    If Not Info.IsNullOrEmpty(_khkwert) Then _khkwert = _pos.Einzelpreis / ConversionHelper.ToDecimal(_khkwert)
+                                                    If Not Info.IsNullOrEmpty(_khkwert) AndAlso ConversionHelper.ToDecimal(_khkwert) <> 0 Then _khkwert = _pos.Einzelpreis / ConversionHelper.ToDecimal(_khkwert) Else _khkwert = DBNull.Value
                                                 End If
                                             Case UCase("EinzelpreisnettoCU")
                                                 If Not beleg.Besteuerung Then
@@ -1379,7 +1380,7 @@ Partial Public Class clsMain
                                                             _khkwert = dWertUserFeldArtikelstamm(_pos.Artikelnummer, _mUSER_FeldnameInTabelle)
                                                         End If
                                                     End If
-                                                    If Not Info.IsNullOrEmpty(_khkwert) Then _khkwert = _pos.Einzelpreis / ConversionHelper.ToDecimal(_khkwert)
+                                                    If Not Info.IsNullOrEmpty(_khkwert) AndAlso ConversionHelper.ToDecimal(_khkwert) <> 0 Then _khkwert = _pos.Einzelpreis / ConversionHelper.ToDecimal(_khkwert) Else _khkwert = DBNull.Value
                                                 End If
                                             Case UCase("Einzelgewicht")
                                                 _khkwert = _pos.VKEinzelgewicht
@@ -1388,7 +1389,7 @@ Partial Public Class clsMain
                                             Case UCase("Fixtermin")
                                                 _khkwert = GetLiefertermin(_pos.Parent, _pos, True)
                                             Case UCase("FixterminWoche")
-                                                _khkwert = GetLiefertermin(_pos.Parent, _pos, True)
+                                                _khkwert = GetLieferwoche(_pos.Parent, _pos, True)
                                             Case UCase("Liefertermin")
                                                 _khkwert = GetLiefertermin(_pos.Parent, _pos, False)
                                             Case UCase("Lieferwoche")
@@ -1756,8 +1757,10 @@ Partial Public Class clsMain
         End If
         ' The recordset is closed on every path that opened it. The licence returns happen
         ' before it is opened.
-        _mRsZeile.Close()
-        _mRsZeile.Dispose()
+        Finally
+            _mRsZeile.Close()
+            _mRsZeile.Dispose()
+        End Try
 
         Return Bs
 
