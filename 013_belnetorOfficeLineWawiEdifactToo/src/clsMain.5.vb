@@ -132,6 +132,7 @@ Partial Public Class clsMain
 		' totals, the employee name).
 		sql = "select * from " & "[EDI2" & Replace(EDIBelegart, "]", "]]") & "SA] WITH(Readuncommitted) " & "where sa = " & SqlStrings.ToSqlString(Tabellenname) & " and Version = " & version & " order by FeldID"
 		_mRsZeile = Engine.Mandant.MainDevice.GenericConnection.OpenRecordset(sql, False)
+		Try
 		
 		If _mRsZeile.EOF = False Then
 			' Moves to the end so RecordCount covers all rows before the loop starts, then
@@ -378,7 +379,7 @@ Partial Public Class clsMain
 							ElseIf sqlSpalte = UCase("Fixtermin") Then 
 								_khkwert = GetLiefertermin(beleg, Nothing, True)
 							ElseIf sqlSpalte = UCase("FixterminWoche") Then 
-								_khkwert = GetLiefertermin(beleg, Nothing, True)
+								_khkwert = GetLieferwoche(beleg, Nothing, True)
 							ElseIf sqlSpalte = UCase("Liefertermin") Then 
 								_khkwert = GetLiefertermin(beleg, Nothing, False)
 							ElseIf sqlSpalte = UCase("Lieferwoche") Then 
@@ -822,7 +823,7 @@ Partial Public Class clsMain
 							ElseIf khkfeldnameGross = UCase("Fixtermin") Then 
 								_khkwert = GetLiefertermin(_pos.Parent, _pos, True)
 							ElseIf khkfeldnameGross = UCase("FixterminWoche") Then 
-								_khkwert = GetLiefertermin(_pos.Parent, _pos, True)
+								_khkwert = GetLieferwoche(_pos.Parent, _pos, True)
 							ElseIf khkfeldnameGross = UCase("Liefertermin") Then 
 								_khkwert = GetLiefertermin(_pos.Parent, _pos, False)
 							ElseIf khkfeldnameGross = UCase("Lieferwoche") Then 
@@ -870,7 +871,7 @@ Partial Public Class clsMain
 							ElseIf khkfeldnameGross = UCase("Fixtermin") Then 
 								_khkwert = GetLiefertermin(_pos.Parent, _pos, True)
 							ElseIf khkfeldnameGross = UCase("FixterminWoche") Then 
-								_khkwert = GetLiefertermin(_pos.Parent, _pos, True)
+								_khkwert = GetLieferwoche(_pos.Parent, _pos, True)
 							ElseIf khkfeldnameGross = UCase("Liefertermin") Then 
 								_khkwert = GetLiefertermin(_pos.Parent, _pos, False)
 							ElseIf khkfeldnameGross = UCase("Lieferwoche") Then 
@@ -893,7 +894,7 @@ Partial Public Class clsMain
 								_khkwert = _pos.Artikelart
 							ElseIf khkfeldnameGross = UCase("Artikelgruppe") Then
 								_khkwert = _pos.Artikelgruppe
-							ElseIf khkfeldnameGross = UCase("Artikelgruppe") Then
+							ElseIf khkfeldnameGross = UCase("Artikeltyp") Then
 								_khkwert = _pos.Artikeltyp
 							ElseIf khkfeldnameGross = UCase("Gesamteigenmasse") Then
 								_khkwert = _pos.Gesamteigenmasse
@@ -1291,7 +1292,7 @@ Partial Public Class clsMain
 							steuerbetragPos = posWaehrung.RoundCash(ust.GetSteuerNetto(_pos.Gesamtpreis - _pos.RabattBetrag, beleg.Periode))
 						Else
 							steuerbetragPos = posWaehrung.RoundCash(ust.GetSteuerBrutto(_pos.Gesamtpreis - _pos.RabattBetrag, beleg.Periode))
-							nettobetragPos = _pos.Gesamtpreis - steuerbetragPos
+							nettobetragPos = _pos.Gesamtpreis - _pos.RabattBetrag - steuerbetragPos
 							steuerbetragPos = posWaehrung.RoundCash(ust.GetSteuerNetto(nettobetragPos, beleg.Periode))
 						End If
 						_khkwert = steuerbetragPos
@@ -1640,6 +1641,11 @@ Partial Public Class clsMain
 		' Appends to the report file. Nothing is written when the report flag is off or no
 		' lines were collected.
 		If TestreportSchreiben And Not Info.IsNullOrEmpty(testReportProtokollKopf) Then My.Computer.FileSystem.WriteAllText(DateinameTestreport, testReportProtokollKopf & vbNewLine, True)
+		Catch
+			_mRsZeile.Close()
+			_mRsZeile.Dispose()
+			Throw
+		End Try
 		
 ' Reached after the loop, or directly when the table has no rows. Either way the mapping recordset
 ' is closed here.
