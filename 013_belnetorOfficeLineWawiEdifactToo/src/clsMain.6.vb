@@ -103,6 +103,7 @@ Partial Public Class clsMain
               "ELBELORAdressen.USER_ILN, ELBELORKontokorrent.EUUStID, ELBELORAdressen.matchcode  , ELBELORAdressen.Referenz  " & _
               "FROM ELBELORAdressen WITH(Readuncommitted) INNER JOIN ELBELORKontokorrent WITH(Readuncommitted)" & _
               " ON ELBELORAdressen.Adresse = ELBELORKontokorrent.Adresse" & _
+              " AND ELBELORAdressen.Mandant = ELBELORKontokorrent.Mandant" & _
               " where ELBELORAdressen.Mandant = " & ManID() & _
               " and ELBELORKontokorrent.kto= " & SqlStrings.ToSqlString(ktox)
 
@@ -237,6 +238,7 @@ Partial Public Class clsMain
               "  ELBELORAdressen.USER_ILN  " & _
               " FROM ELBELORAdressen WITH(Readuncommitted) INNER JOIN ELBELORKontokorrent WITH(Readuncommitted) " & _
               "  ON ELBELORAdressen.Adresse = ELBELORKontokorrent.Adresse  " & _
+              " AND ELBELORAdressen.Mandant = ELBELORKontokorrent.Mandant" & _
               " WHERE ELBELORKontokorrent.Mandant=" & ManID() & "  and ELBELORKontokorrent.kto = " & SqlStrings.ToSqlString(_mKTO_FW)
 
         rsAdr = Mandant.MainDevice.GenericConnection.OpenRecordset(sSql, False)
@@ -293,6 +295,7 @@ Partial Public Class clsMain
         sSql = "SELECT ELBELORAdressen.Referenz " & _
                " FROM ELBELORAdressen WITH(Readuncommitted) INNER JOIN ELBELORKontokorrent WITH(Readuncommitted) " & _
                " ON ELBELORAdressen.Adresse = ELBELORKontokorrent.Adresse " & _
+               " AND ELBELORAdressen.Mandant = ELBELORKontokorrent.Mandant " & _
                " WHERE ELBELORKontokorrent.Mandant=" & ManID() & " and ELBELORKontokorrent.kto = " & SqlStrings.ToSqlString(Kto_nr)
 
         rsAdr = Mandant.MainDevice.GenericConnection.OpenRecordset(sSql, False)
@@ -354,6 +357,7 @@ Partial Public Class clsMain
                " ELBELORAdressen.LieferOrt " & _
                " FROM ELBELORAdressen WITH(Readuncommitted) INNER JOIN ELBELORKontokorrent WITH(Readuncommitted) " & _
                " ON ELBELORAdressen.Adresse = ELBELORKontokorrent.Adresse " & _
+               " AND ELBELORAdressen.Mandant = ELBELORKontokorrent.Mandant " & _
                " WHERE ELBELORKontokorrent.Mandant=" & ManID() & " and ELBELORKontokorrent.kto = " & SqlStrings.ToSqlString(Kto_nr)
 
         rsAdr = Mandant.MainDevice.GenericConnection.OpenRecordset(sSql, False)
@@ -363,12 +367,12 @@ Partial Public Class clsMain
         ' LieferLand, LieferPLZ and LieferOrt. Each field keeps its line even when it is empty, so
         ' readers can split on NewLine by position.
         If Not rsAdr.EOF Then
-            Anschrift1 = CStr(rsAdr.Item("Anrede")) & ControlChars.NewLine & CStr(rsAdr.Item("NAME1")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("NAME2")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("LieferZusatz")) & ControlChars.NewLine & CStr(rsAdr.Item("LieferStrasse")) & _
-                        ControlChars.NewLine & CStr(rsAdr.Item("LieferLand")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("LieferPLZ")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("LieferOrt"))
+            Anschrift1 = ConversionHelper.ToString(rsAdr.Item("Anrede")) & ControlChars.NewLine & ConversionHelper.ToString(rsAdr.Item("NAME1")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("NAME2")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("LieferZusatz")) & ControlChars.NewLine & ConversionHelper.ToString(rsAdr.Item("LieferStrasse")) & _
+                        ControlChars.NewLine & ConversionHelper.ToString(rsAdr.Item("LieferLand")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("LieferPLZ")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("LieferOrt"))
         Else
             ' Unlike Anschrift2 and the EDI2Partner lookups, no row here gives String.Empty, not a
             ' single space.
@@ -410,12 +414,12 @@ Partial Public Class clsMain
         If Not rsAdr.EOF Then
             ' This uses the same eight-line layout as Anschrift1, so both results can be parsed
             ' the same way.
-            Anschrift2 = CStr(rsAdr.Item("Anrede")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("NAME1")) & ControlChars.NewLine & CStr(rsAdr.Item("NAME2")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("LieferZusatz")) & ControlChars.NewLine & CStr(rsAdr.Item("LieferStrasse")) & _
-                        ControlChars.NewLine & CStr(rsAdr.Item("LieferLand")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("LieferPLZ")) & ControlChars.NewLine & _
-                        CStr(rsAdr.Item("LieferOrt"))
+            Anschrift2 = ConversionHelper.ToString(rsAdr.Item("Anrede")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("NAME1")) & ControlChars.NewLine & ConversionHelper.ToString(rsAdr.Item("NAME2")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("LieferZusatz")) & ControlChars.NewLine & ConversionHelper.ToString(rsAdr.Item("LieferStrasse")) & _
+                        ControlChars.NewLine & ConversionHelper.ToString(rsAdr.Item("LieferLand")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("LieferPLZ")) & ControlChars.NewLine & _
+                        ConversionHelper.ToString(rsAdr.Item("LieferOrt"))
         Else
             Anschrift2 = " "
         End If
