@@ -251,6 +251,8 @@ Partial Public Class clsMain
                                 End If
                             End If
                         End If
+                    Else
+                        If IsNullOrEmpty(Fehlernummer) Then Fehlernummer = 50165
                     End If
                     rs1.Close()
                     rs1.Dispose()
@@ -580,7 +582,7 @@ L0:
 
 
         dWertUserFeldArtikelstamm = 0
-        Dim rs As IGenericRecordset
+        Dim rs As IGenericRecordset = Nothing
         If IsNullOrEmpty(artikelnummer) Then
             Exit Function
         End If
@@ -611,6 +613,10 @@ L0:
         ' An error returns 0, the same value as an empty field, so only the recorded error 80891
         ' tells them apart.
         dWertUserFeldArtikelstamm = 0
+        If rs IsNot Nothing Then
+            rs.Close()
+            rs.Dispose()
+        End If
         ' nur als Kontrolle wird hier das Feld ausgegeben
         _mEDIFehler = 80891
         EDIFehlerZuweisen()
