@@ -37,9 +37,9 @@ Partial Public Class clsMain
                         WertUserFeldArtikelvariantenVariant = rs(FeldnameInTabelle)
                     End If
                 End If
-                rs.Close()
-                rs.Dispose()
             End If
+            rs.Close()
+            rs.Dispose()
         End If
 
         Exit Function
@@ -190,9 +190,12 @@ ExceptionHandler:
                 rs.MoveFirst()
                 If Not rs.EOF Then
                     If Not IsNullOrEmpty(rs(FeldnameInTabelle)) Then
-                        ' Returns straight from the open recordset. Nothing is returned when there
+                        ' Returns the value after closing the recordset. Nothing is returned when there
                         ' is no row or the value is empty.
-                        Return rs(FeldnameInTabelle)
+                        oWertELBELORArtikel = rs(FeldnameInTabelle)
+                        rs.Close()
+                        rs.Dispose()
+                        Return oWertELBELORArtikel
                     End If
                 End If
             End If
