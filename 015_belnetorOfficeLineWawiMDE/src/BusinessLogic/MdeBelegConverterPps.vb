@@ -529,7 +529,7 @@ Partial Public Class MdeBelegConverterPps
             '1. Einschränkung auf die MDE-Belegarten des Freigabe-Modus
             Dim sbMdeBelegart As New System.Text.StringBuilder
             If Not freigabeModePps = MdeEnum.MDE_BELEGFREIGABE_PPS_MODES.MDE_BELEGFREIGABE_PPS_MODE_PPS_ALLE Then
-                Dim sMdeBelegartCaluse As String = MdeBasicFunctions.GetMdeBelegartenClausePps(Me.FreigabeModusPps)
+                Dim sMdeBelegartCaluse As String = MdeBasicFunctions.GetMdeBelegartenClausePps(freigabeModePps)
 
                 sbMdeBelegart.Append(sMdeBelegartCaluse)
             End If
@@ -587,6 +587,12 @@ Partial Public Class MdeBelegConverterPps
             sbWhere = New System.Text.StringBuilder
             sbWhere.Append("(abaMdeBelege.Mandant = @Mandant)")
             sbWhere.Append("  AND (abaMdeBelege.IstSollbeleg = -1)")
+
+            If Not statusAll Then
+                sbWhere.Append("  AND ((abaMdeBelege.InBearbeitung IS NULL) OR (abaMdeBelege.InBearbeitung = ''))")
+                sbWhere.Append("  AND (abaMdeBelege.IstBearbeitet = 0)")
+                sbWhere.Append("  AND (abaMdeBelege.IstVerarbeitet = 0)")
+            End If
 
             If sbMdeBelegart.ToString.Length > 0 Then
                 sbWhere.AppendFormat(" AND ({0})", sbMdeBelegart)
@@ -1563,12 +1569,13 @@ Partial Public Class MdeBelegConverterPps
                 ' with the quantities left after the splits have taken their share.
                 Dim newMdeSollbelege As IList(Of MdeBeleg) = New List(Of MdeBeleg) From {Me.MdeBeleg}
 
-                ' This method does not clear _mdeLosgroessenSplit. In a collective release, the
+                ' The split records are cleared once processed here. In a collective release, the
                 ' splits recorded for earlier FAs are therefore also processed here when the last
                 ' FA saves.
                 If Not Me.MdeBelegart.LosgroesseModus = MdeEnum.MdeLosgroesseModus.KeineLosgroesse Then
                     If _mdeLosgroessenSplit.Any Then
                         newMdeSollbelege.AddRange(SplitSollbelegNachLosgroessen())
+                        _mdeLosgroessenSplit.Clear()
                     End If
                 End If
 
@@ -2305,13 +2312,7 @@ Partial Public Class MdeBelegConverterPps
                 verfuegbareMenge = ArtikelMengen.Transform(verfuegbareMenge,
                                          ConversionHelper.ToDecimal(faPos.ArtikelItem(_man).UmrechnungsFaktorLME),
                                          True, ConversionHelper.ToInt16(faPos.ArtikelItem(_man).DezimalstellenBasis), CShort(0))
-                If faPos.UmrechnungsfaktorLME <> 0 And faPos.UmrechnungsfaktorLME <> 1 Then
-                    MdePositionsMenge = ArtikelMengen.Transform(verfuegbareMenge,
-                                        faPos.UmrechnungsfaktorLME, True,
-                                        4, 0)
-                Else
-                    MdePositionsMenge = verfuegbareMenge
-                End If
+                MdePositionsMenge = verfuegbareMenge
             End If
 
             ' Zero or negative remaining quantities create no position.
