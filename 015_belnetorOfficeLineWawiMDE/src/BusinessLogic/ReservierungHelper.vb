@@ -257,6 +257,7 @@ Namespace BusinessLogic
             changed = True
             item.MengeUndo += mengeUndo
             item.MengeBasisUndo += mengeBasisUndo
+            item.MdePosRefPal = mdePosRefPal
             changed = True
           End If
         End If
@@ -390,9 +391,9 @@ Namespace BusinessLogic
 
             Dim mengeRestBasis As Decimal = mengeBasisUndo - reservierteMengeBasisGesamt
             ' The reservation is deleted whole in the Sollbeleg modes, or when the reset target
-            ' quantity covers its storage quantity, or, outside the partial modes, when the rest
+            ' quantity covers its base quantity, or, outside the partial modes, when the rest
             ' covers it. Otherwise it is reduced below.
-            If useSollbelegMenge OrElse (teilloeschen And reserviertMengeBasisSollbelegUndo >= res.MengeLager.GetValueOrDefault) OrElse (Not teilloeschen And mengeRestBasis >= res.MengeLager.GetValueOrDefault) Then
+            If useSollbelegMenge OrElse (teilloeschen And reserviertMengeBasisSollbelegUndo >= res.MengeBasis.GetValueOrDefault) OrElse (Not teilloeschen And mengeRestBasis >= res.MengeBasis.GetValueOrDefault) Then
 
               ' Level 2. 1:1 löschen
               ' Alle Reservierungsmengen zurücksetzen, da Reservierung komplett gelöscht wird
@@ -423,10 +424,10 @@ Namespace BusinessLogic
                 reservierteMengeBasisGesamt += reserviertMengeBasisSollbelegUndo
               Else
                 ' Level 3: Reservierung um die Restmenge verringern oder vollständig aufheben
-                If mengeRestBasis >= res.MengeLager.GetValueOrDefault Then
+                If mengeRestBasis >= res.MengeBasis.GetValueOrDefault Then
                   res.IstGeloescht = True
                   reservierteMengeBasisGesamt += res.MengeBasis.GetValueOrDefault
-                Else
+                ElseIf mengeRestBasis > 0 Then
                   res.MengeBasis = res.MengeBasis.GetValueOrDefault - mengeRestBasis
                   reservierteMengeBasisGesamt += mengeRestBasis
                 End If
