@@ -1,9 +1,11 @@
 Imports System.Collections.ObjectModel
+Imports System.Runtime.CompilerServices
 
 Public Class AbfBelege
     Inherits KeyedCollection(Of String, Renlarex.OfficeLine.Wawi.BelegEngine.Beleg)
 
     Private lastIndex As Integer
+    Private assignedKeys As New ConditionalWeakTable(Of Renlarex.OfficeLine.Wawi.BelegEngine.Beleg, String)
 
     ''' <summary>
     ''' A document whose Handle text is empty gets a running number as its key: 1, 2, 3 and so
@@ -11,8 +13,13 @@ Public Class AbfBelege
     ''' </summary>
     Protected Overrides Function GetKeyForItem(ByVal item As Renlarex.OfficeLine.Wawi.BelegEngine.Beleg) As String
         If String.IsNullOrEmpty(item.Handle.ToString()) Then
-            lastIndex += 1
-            Return lastIndex.ToString()
+            Dim key As String = Nothing
+            If Not assignedKeys.TryGetValue(item, key) Then
+                lastIndex += 1
+                key = lastIndex.ToString()
+                assignedKeys.Add(item, key)
+            End If
+            Return key
         Else
             Return item.Handle.ToString()
         End If
