@@ -68,7 +68,9 @@ Public Class ChargenInfoData
     cmd.AppendInParameter("Charge", GetType(String), chargenInfo.Charge)
 
     Using reader As IGenericReader = cmd.ExecuteReader()
-      FillChargenInfo(man, chargenInfo, reader)
+      If reader.Read() Then
+        FillChargenInfo(man, chargenInfo, reader)
+      End If
     End Using
   End Sub
 
