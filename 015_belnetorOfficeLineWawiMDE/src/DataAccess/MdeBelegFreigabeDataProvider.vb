@@ -234,7 +234,7 @@ Namespace DataAccess
 
             Dim sql As New System.Text.StringBuilder()
 
-            If mitLagerbewegungen Then
+            If Not mitLagerbewegungen Then
                 sql.Append("(IstEKBeleg = -1)")
             Else
                 sql.Append("((IstEKBeleg = -1) OR (IstLagerbewegung = -1))")
@@ -253,7 +253,7 @@ Namespace DataAccess
 
             Dim sql As New System.Text.StringBuilder()
 
-            If mitLagerbewegungen Then
+            If Not mitLagerbewegungen Then
                 sql.Append("(IstVKBeleg = -1)")
             Else
                 sql.Append("((IstVKBeleg = -1) OR (IstLagerbewegung = -1))")
