@@ -50,7 +50,7 @@ Public Class MdeBelegartToleranzData
 
   Private Shared Function GetSelectCommand(man As Mandant) As IGenericCommand
 
-    Dim clause As String = GetClause(False)
+    Dim clause As String = "(Mandant = -1 OR Mandant = @Mandant)"
     Dim sql As String = "SELECT * FROM abaMdeBelegartenToleranzen WHERE " & clause
     Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sql)
     cmd.AppendInParameter("Mandant", GetType(Int16), man.Id)
