@@ -58,7 +58,7 @@ Namespace DataAccess
                 ' Two separate conversions: lagerPos keeps the full pallet quantity for the
                 ' comparisons, while lagerPos1 may be replaced.
                 Dim lagerPos1 As LagerPosition = palettePos.ToLagerPosition()
-                Dim palReferenz = mdePos.MdePosReferenzen.Select(Function(r) r.MdePosRefPaletten.FirstOrDefault(Function(pal) pal.Versandeinheit = palettePos.Versandeinheit)).FirstOrDefault()
+                Dim palReferenz = mdePos.MdePosReferenzen.Select(Function(r) r.MdePosRefPaletten.FirstOrDefault(Function(pal) pal.Versandeinheit = palettePos.Versandeinheit)).FirstOrDefault(Function(p) p IsNot Nothing)
                 Dim posReferenz = mdePos.MdePosReferenzen.FirstOrDefault(Function(r) r.MdePosRefPaletten.Any(Function(pal) pal.Versandeinheit = palettePos.Versandeinheit))
                 If palReferenz IsNot Nothing Then
                     ' When the pallet holds more than the reference (for example 100 against 40),
