@@ -57,7 +57,11 @@ Public Class ChargenIntegrationFactory
         Try
             ' Arguments are matched by position, so their order must follow the target
             ' signature exactly.
-            resultObj = ObjectFactory.ExecuteStaticMethod(functionShortName, "CreateCharge", man, artikel, chargeDefault, verfallsdatum, langtext, maschinennummer, faid, schichtid, produktionsdatum, noRecalc, userProperties, errors, etikettSpool)
+            Dim args As Object() = {man, artikel, chargeDefault, verfallsdatum, langtext, maschinennummer, faid, schichtid, produktionsdatum, noRecalc, userProperties, errors, etikettSpool}
+            resultObj = ObjectFactory.ExecuteStaticMethod(functionShortName, "CreateCharge", args)
+            verfallsdatum = CDate(args(3))
+            langtext = CStr(args(4))
+            produktionsdatum = CDate(args(8))
         Catch ex As Exception
             ' Failures are logged into errors and returned as an empty string instead of being
             ' thrown. A Nothing result also gives an empty string.
