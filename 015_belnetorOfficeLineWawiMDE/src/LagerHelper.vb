@@ -52,7 +52,7 @@ Friend Module LagerPositionExitensions
         lpResult.Menge = lpResult.MengeBasis
         'Zur Sicherheit: bei positiven Mengen auf 0 zurücksetzen
         If lpResult.MengeBasis >= 0 Then
-            lpResult.ResetMenge()
+            lpResult = lpResult.ResetMenge()
         End If
         Return lpResult      'Eine echte Kopie mit negativen Charge-Enträgen zurückgeben
     End Function
@@ -66,12 +66,12 @@ Friend Module LagerPositionExitensions
     <System.Runtime.CompilerServices.Extension()>
     Function Negate(ByVal lagerPos As LagerPositionWithArtikel) As LagerPositionWithArtikel
         Dim lpResult As LagerPositionWithArtikel = lagerPos.Clone()
-        lagerPos.MengeBasis = -lagerPos.MengeBasis
-        lagerPos.Menge = -lagerPos.Menge
-        For Each ce As ChargenEintrag In lagerPos.ChargenCollection
+        lpResult.MengeBasis = -lpResult.MengeBasis
+        lpResult.Menge = -lpResult.Menge
+        For Each ce As ChargenEintrag In lpResult.ChargenCollection
             ce.Menge = -ce.Menge
         Next
-        Return lagerPos
+        Return lpResult
     End Function
 
 End Module
