@@ -620,9 +620,9 @@ Public Class LagerToleranzEngine
             ' Without a pallet, or without a pallet manager, only positions with at least one
             ' reference not on a pallet qualify.
             If vePosKey Is Nothing OrElse PalettenManager Is Nothing Then
-                bedarfsPoss = bedarfsPoss.Where(Function(p) p.MdePosReferenzen.Any(Function(r) Not r.MdePosRefPaletten.Any)).ToList
+                bedarfsPoss = bedarfsPoss.Where(Function(p) p.MdePosReferenzen.Any(Function(r) r.MdePosRefPaletten Is Nothing OrElse Not r.MdePosRefPaletten.Any)).ToList
             Else
-                bedarfsPoss = bedarfsPoss.Where(Function(p) p.MdePosReferenzen.Any(Function(r) r.MengeBasis <> 0 AndAlso r.MdePosRefPaletten.Any(Function(pal) pal.Versandeinheit = vePosKey.Versandeinheit.ToString AndAlso pal.Belegjahr = vePosKey.Belegjahr AndAlso pal.StID = vePosKey.StId))).ToList
+                bedarfsPoss = bedarfsPoss.Where(Function(p) p.MdePosReferenzen.Any(Function(r) r.MengeBasis <> 0 AndAlso r.MdePosRefPaletten IsNot Nothing AndAlso r.MdePosRefPaletten.Any(Function(pal) pal.Versandeinheit = vePosKey.Versandeinheit.ToString AndAlso pal.Belegjahr = vePosKey.Belegjahr AndAlso pal.StID = vePosKey.StId))).ToList
             End If
 
             For Each bedarfsPos As MdeBelegPosition In bedarfsPoss
@@ -634,7 +634,7 @@ Public Class LagerToleranzEngine
                         If bedarfsPosRef.MengeBasis <> 0 Then
                             ' In pallet mode only references on this same pallet are reduced.
                             ' Other references of the position keep their quantity.
-                            If vePosKey Is Nothing OrElse PalettenManager Is Nothing OrElse bedarfsPosRef.MdePosRefPaletten.Any(Function(pal) pal.Versandeinheit = vePosKey.Versandeinheit.ToString AndAlso pal.Belegjahr = vePosKey.Belegjahr AndAlso pal.StID = vePosKey.StId) Then
+                            If vePosKey Is Nothing OrElse PalettenManager Is Nothing OrElse (bedarfsPosRef.MdePosRefPaletten IsNot Nothing AndAlso bedarfsPosRef.MdePosRefPaletten.Any(Function(pal) pal.Versandeinheit = vePosKey.Versandeinheit.ToString AndAlso pal.Belegjahr = vePosKey.Belegjahr AndAlso pal.StID = vePosKey.StId)) Then
                                 SubstractLagerposIntersection(bedarfsPosRef, lagerPos)
                             End If
                             If lagerPos.MengeBasis <= 0 Then Exit For
