@@ -44,7 +44,8 @@ Public Class MDEApplicationStateInfo
 					ByVal description As String, ByVal source As String, _
 					ByVal ParamArray descriptionArgs() As Object) As ApplicationStateInfoItem
 		If _parent IsNot Nothing Then
-			_parent.AppendErrorWithSource(number, description, source, descriptionArgs)
+			_parent.AppendErrorWithSource(number, String.Format("{0}{1}", _parentErrorPrefix, description), source, _
+								descriptionArgs)
 		End If
 		Return MyBase.AppendErrorWithSource(number, description, source, descriptionArgs)
 	End Function
