@@ -179,8 +179,11 @@ Public Class MdeBelegArtHelper
         sb.Append("   ON e.Bereich = m.Kennzeichen")
         sb.Append("  INNER JOIN MdeBelegarten")
         sb.Append("   ON MdeBelegarten.MdeFolgeBelegart LIKE '%' + m.Kennzeichen + '%'")
-        sb.Append(" WHERE (e.Eigenschaft = 82 AND e.Eigenschaft = 40082)")
+        sb.Append(" WHERE (e.Eigenschaft = 82 OR e.Eigenschaft = 40082)")
         sb.Append("  AND (e.Mandant = @Mandant OR e.Mandant = 0)")
+        ' A code found inside its own follow-up list (e.g. "WE" in "WE2") or a cycle would recurse
+        ' without end, so the depth is bounded.
+        sb.Append("  AND (MdeBelegarten.NestedLevel < 10)")
         sb.Append(" )")
         sb.Append(" SELECT Mandant, Kennzeichen, Bezeichnung, MdeFolgeBelegart, NestedLevel")
         sb.Append(" FROM MdeBelegarten")
