@@ -81,9 +81,9 @@ Public Class MbeBuildMaterialverbrauch
             For Each rm In _rueckmeldungen
                 Dim isOK = rm.Save(True, True, False)
 
-                ' Runs after every save, whatever its outcome; exceptions from this update are
-                ' ignored.
-                UpdateUserNachstellung(rm)
+                ' Runs after every save of an adjustment document, whatever its outcome; exceptions
+                ' from this update are ignored.
+                If _nachstellung Then UpdateUserNachstellung(rm)
 
                 If Not isOK Or rm.Errors.Count > 0 Then rm.Errors.CopyTo(Me.Errors)
 
@@ -116,10 +116,12 @@ Public Class MbeBuildMaterialverbrauch
             End If
             If Not hasError Then hasError = (Me.Errors.NumberOfErrors > 0)
 
-            ' The commit happens even when hasError is set, so records and palettes are kept while
-            ' the result reports failure.
-            CType(Me.Man.MainDevice, GenericDevice).GenericConnection.CommitTransaction()
-            inTransaction = False
+            ' The commit happens only when hasError is not set; otherwise Finally rolls back the
+            ' records and palettes.
+            If Not hasError Then
+                CType(Me.Man.MainDevice, GenericDevice).GenericConnection.CommitTransaction()
+                inTransaction = False
+            End If
 
 
 
@@ -127,7 +129,7 @@ Public Class MbeBuildMaterialverbrauch
         Catch ex As Exception
             Integration.Tools.LogError(ex, Me.Errors)
         Finally
-            ' Reached only after an exception or a cancel, because a commit clears the flag.
+            ' Reached only after an exception, a cancel or an error, because a commit clears the flag.
             If inTransaction Then
                 CType(Me.Man.MainDevice, GenericDevice).GenericConnection.RollbackTransaction()
                 inTransaction = False
