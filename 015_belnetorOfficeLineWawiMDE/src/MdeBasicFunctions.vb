@@ -1130,6 +1130,7 @@ Imports belnetor.Sage100.Integration.Data
                             If Integer.TryParse(part, id) Then ids.Add(id.ToString())
                         Next
                     End If
+                    If ids.Count = 0 Then Return 0
 
                     sql.Append("SELECT DISTINCT KHKVKBelege.A0Empfaenger")
                     sql.Append(" FROM ELBELORPpsFaBelegeBedarfVerursacher WITH (ReadUncommitted)")
@@ -2085,8 +2086,8 @@ Imports belnetor.Sage100.Integration.Data
                         doubleValFarbe = CDec(ConversionHelper.ToBoolean(rs("Wert")))
 
                     Case 3  'currency
-                        doubleValBeleg = ConversionHelper.ToInt16(rsMdeBeleg.GetValue(ConversionHelper.ToString(rs("Eigenschaft"))))
-                        doubleValFarbe = ConversionHelper.ToInt16(rs("Wert"))
+                        doubleValBeleg = ConversionHelper.ToDecimal(rsMdeBeleg.GetValue(ConversionHelper.ToString(rs("Eigenschaft"))))
+                        doubleValFarbe = ConversionHelper.ToDecimal(rs("Wert"))
 
                     Case 4  ' long
                         doubleValBeleg = CDec(ConversionHelper.ToInt32(rsMdeBeleg.GetValue(ConversionHelper.ToString(rs("Eigenschaft")))))
@@ -2240,8 +2241,8 @@ Imports belnetor.Sage100.Integration.Data
                         doubleValFarbe = CDec(ConversionHelper.ToBoolean(rs("Wert")))
 
                     Case 3  'currency
-                        doubleValBeleg = ConversionHelper.ToInt16(rsMdeBeleg.GetValue(ConversionHelper.ToString(rs("Eigenschaft"))))
-                        doubleValFarbe = ConversionHelper.ToInt16(rs("Wert"))
+                        doubleValBeleg = ConversionHelper.ToDecimal(rsMdeBeleg.GetValue(ConversionHelper.ToString(rs("Eigenschaft"))))
+                        doubleValFarbe = ConversionHelper.ToDecimal(rs("Wert"))
 
                     Case 4  ' long
                         doubleValBeleg = CDec(ConversionHelper.ToInt32(rsMdeBeleg.GetValue(ConversionHelper.ToString(rs("Eigenschaft")))))
@@ -2611,6 +2612,11 @@ Imports belnetor.Sage100.Integration.Data
             Return (Not bNAFehler)
 
         Catch ex As Exception
+            If semList IsNot Nothing Then
+                For Each heldSem As Renlarex.Core.MultiUser.Semaphore In semList
+                    ToolsErrors.DisposeSemaphore(heldSem)
+                Next
+            End If
             belnetor.OfficeLine.Integration.Tools.LogError(ex, errors)
             Return False
         End Try
