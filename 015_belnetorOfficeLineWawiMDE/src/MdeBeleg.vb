@@ -1038,6 +1038,7 @@ Public Class MdeBeleg
         Get
             Dim sb As New System.Text.StringBuilder
             For Each asi As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem In Errors.Warnings
+                If sb.Length > 0 Then sb.Append(del)
                 sb.Append(asi.Description)
             Next
             Return sb.ToString
@@ -1048,6 +1049,7 @@ Public Class MdeBeleg
         Get
             Dim sb As New System.Text.StringBuilder
             For Each asi As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem In Errors.Errors
+                If sb.Length > 0 Then sb.Append(del)
                 sb.Append(asi.Description)
             Next
             Return sb.ToString
@@ -1759,6 +1761,7 @@ Public Class MdeBeleg
             If Not _eigenschaften Is Nothing Then
                 _eigenschaften.Dispose()
             End If
+            _eigenschaften = Nothing
 
             _garritixProperties = Nothing
 
@@ -1794,7 +1797,7 @@ Public Class MdeBeleg
             End If
 
             If _man Is Nothing Then
-                _man = _man
+                _man = sourceBeleg._man
             End If
 
             With sourceBeleg
@@ -2145,7 +2148,7 @@ Public Class MdeBeleg
             If modeProgressbar = 1 Then
                 RaiseEvent StatusSet(Me, New Renlarex.OfficeLine.Engine.TaskStatusSetEventArgs(LoadResString(617)))
             ElseIf modeProgressbar = 2 Then
-                RaiseEvent MeterInit(Me, New Renlarex.OfficeLine.Engine.TaskMeterInitEventArgs(LoadResString(617), Me.MdePositionen.Count))
+                RaiseEvent MeterInit(Me, New Renlarex.OfficeLine.Engine.TaskMeterInitEventArgs(LoadResString(617), Me.MdePositionenAll.Count))
             End If
 
             For Each mdeBelPos As MdeBelegPosition In Me.MdePositionenAll
@@ -3030,9 +3033,9 @@ Public Class MdeBeleg
                     ElseIf mengenart = Renlarex.OfficeLine.Engine.ArtikelMengenart.Verpackungsmenge Then
                         mdeMenge = Renlarex.OfficeLine.Shared.ArtikelMengen.Transform(mdeMengeBasis, iMenge1, False, iNachKomma1)
                     ElseIf mengenart = Renlarex.OfficeLine.Engine.ArtikelMengenart.Einzelverpackung Then
-                        mdeMengeBasis = Renlarex.OfficeLine.Shared.ArtikelMengen.Transform(mdeMenge, iMenge2, False, iNachKomma1)
+                        mdeMenge = Renlarex.OfficeLine.Shared.ArtikelMengen.Transform(mdeMengeBasis, iMenge2, False, iNachKomma1)
                     ElseIf mengenart = Renlarex.OfficeLine.Engine.ArtikelMengenart.Doppelverpackung Then
-                        mdeMengeBasis = Renlarex.OfficeLine.Shared.ArtikelMengen.Transform(mdeMenge, iMenge2 * iMenge1, False, iNachKomma1)
+                        mdeMenge = Renlarex.OfficeLine.Shared.ArtikelMengen.Transform(mdeMengeBasis, iMenge2 * iMenge1, False, iNachKomma1)
                     End If
 
                 ElseIf mdeMengeBasis = 0 And mdeMenge <> 0 Then
@@ -3199,6 +3202,18 @@ Public Class MdeBeleg
     ''' cleared first, so nothing below may need the Mandant.
     ''' </summary>
     Private Sub DisposeObjects()
+        RemoveHandler MdeBelegDataProvider.MeterInit, AddressOf OnMeterInit
+        RemoveHandler MdeBelegDataProvider.MeterUpdate, AddressOf OnMeterUpdate
+        RemoveHandler MdeBelegDataProvider.MeterRemove, AddressOf OnMeterRemove
+        RemoveHandler MdeBelegDataProvider.StatusSet, AddressOf OnStatusSet
+        RemoveHandler MdeBelegDataProvider.StatusReset, AddressOf OnStatusReset
+
+        RemoveHandler MdeBelegPositionDataProvider.MeterInit, AddressOf OnMeterInit
+        RemoveHandler MdeBelegPositionDataProvider.MeterUpdate, AddressOf OnMeterUpdate
+        RemoveHandler MdeBelegPositionDataProvider.MeterRemove, AddressOf OnMeterRemove
+        RemoveHandler MdeBelegPositionDataProvider.StatusSet, AddressOf OnStatusSet
+        RemoveHandler MdeBelegPositionDataProvider.StatusReset, AddressOf OnStatusReset
+
         _man = Nothing
 
         If Not _mdePositionenAll Is Nothing Then
