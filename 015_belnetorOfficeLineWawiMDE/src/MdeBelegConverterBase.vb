@@ -561,6 +561,7 @@ Public MustInherit Class MdeBelegConverterBase
             End If
 
             Dim artikelHelperRessPos As ArtikelHelperOL = GetArtikelHelperOl(ressPos.RessourceNummer, ressPos.AuspraegungsHandle)
+            If artikelHelperRessPos Is Nothing Then Return Nothing
 
             For i As Integer = 0 To alleMdePos.Count - 1
                 existingMdePos = alleMdePos(i)
@@ -1351,8 +1352,8 @@ Public MustInherit Class MdeBelegConverterBase
                 'Ausgabedatei bestimmen
                 Dim sFilename As String = FreigabeProtokollDateiname
                 sFilename = sFilename.Replace("$D$", Today.ToString("yyyy-MM-dd"))
-                ' "hh" is the 12-hour clock in .NET formats, so 14:05:09 becomes "020509".
-                sFilename = sFilename.Replace("$T$", TimeOfDay.ToString("hhmmss"))
+                ' "HH" is the 24-hour clock in .NET formats, so 14:05:09 becomes "140509".
+                sFilename = sFilename.Replace("$T$", TimeOfDay.ToString("HHmmss"))
 
                 'Pfad bestimmen und Ordner anlegen
                 Dim sPath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
