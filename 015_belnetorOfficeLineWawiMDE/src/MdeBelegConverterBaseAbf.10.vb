@@ -101,8 +101,9 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                             ' Because And evaluates both operands, IstUnterbaugruppe is queried
                             ' even when the item is not a resource list. The sub-assembly is
                             ' resolved with the new child position as parent, so its components
-                            ' hang beneath it.
-                            If respItem.IstRessourcenliste And
+                            ' hang beneath it. Without a child position the sub-assembly is not
+                            ' resolved.
+                            If mdePosChild IsNot Nothing AndAlso respItem.IstRessourcenliste And
                                 MdeBasicFunctions.IstUnterbaugruppe(Man, respItem.RessourceNummer) Then
                                 '--- Ressourcenliste auflösen ---
                                 Dim mengeBasisUBG As Decimal = mengeBasis / mdePosParent.ArtikelHelper.UmrechnungsfaktorLME
@@ -155,7 +156,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                         Return False
                     End If
 
-                    If ressItem.IstRessourcenliste And
+                    If mdePos IsNot Nothing AndAlso ressItem.IstRessourcenliste And
                         MdeBasicFunctions.IstUnterbaugruppe(Man, ressItem.RessourceNummer) Then
                         '--- Ressourcenliste auflösen ---
                         Dim mengeBasisUBG As Decimal = mengeBasis / mdePosParent.ArtikelHelper.UmrechnungsfaktorLME
