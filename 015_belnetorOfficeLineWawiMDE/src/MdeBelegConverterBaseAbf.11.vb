@@ -331,7 +331,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                                 st = f.Expression
                                 ' Untyped filters compare as strings using the current culture,
                                 ' not the en-US culture used above.
-                                compResult = CStr(pvalue).CompareTo(st)
+                                compResult = String.Compare(CStr(pvalue), st)
 
                         End Select
 
