@@ -53,7 +53,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
             For Each referenzTyp As String In listOfLieferantenScanZuordnung
                 listOfBelIds =
                     (From mdePos In mdeSammelbeleg.MdePositionenAll
-                     From mdePosRef In mdePos.MdePosReferenzen.Where(Function(r) r.ReferenzTyp = referenzTyp)
+                     From mdePosRef In mdePos.MdePosReferenzen.Where(Function(r) r.ReferenzTyp = referenzTyp AndAlso r.ReferenzBelId >= 0)
                      Select mdePosRef.ReferenzBelId).Distinct.ToList()
 
                 For Each referenzBelId As Integer In listOfBelIds
@@ -257,7 +257,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
 
                 ' The key joins the MDE document code and the target handle, e.g. code "XY" and
                 ' handle 4711 give "XY::4711".
-                mdeBelegKopf.CollectionKey = Me.MdeBeleg.MdeBelegKennzeichen & "::" & beleg.Handle.ToString
+                mdeBelegKopf.CollectionKey = Me.MdeBeleg.MdeBelegKennzeichen & "::" & beleg?.Handle.ToString
 
                 ' The setting is read for Mandant 0 or the current Mandant, under property 88 or
                 ' 40088, for the area named by the MDE document code.
@@ -268,13 +268,13 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                 If Not String.IsNullOrWhiteSpace(Man.MainDevice.GenericConnection.Lookup.GetString("Bereich", "abaEigenschaften With(ReadUncommitted)", sqlClause)) And folgeFreigabe = True Then
                     If Man.MainDevice.GenericConnection.Lookup.GetBoolean("Wert", "abaEigenschaften With(ReadUncommitted)", sqlClause) Then
 
-                        LoggerNLog.Info($"Freigabe Abf (AddPrintBeleg): BelID: {beleg.Handle} (MdeBeleg Add To PrintMdeBelege (Eigenschaft 88/40088))")
+                        LoggerNLog.Info($"Freigabe Abf (AddPrintBeleg): BelID: {beleg?.Handle} (MdeBeleg Add To PrintMdeBelege (Eigenschaft 88/40088))")
                         PrintMdeBelege.Add(mdeBelegKopf)
 
                     End If
                 Else
 
-                    LoggerNLog.Info($"Freigabe Abf (AddPrintBeleg): BelID: {beleg.Handle} (MdeBeleg Add To PrintMdeBelege (keine Eigenschaft 88/40088))")
+                    LoggerNLog.Info($"Freigabe Abf (AddPrintBeleg): BelID: {beleg?.Handle} (MdeBeleg Add To PrintMdeBelege (keine Eigenschaft 88/40088))")
                     PrintMdeBelege.Add(mdeBelegKopf)
 
                 End If
