@@ -433,7 +433,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                         If belPos.UserProperties.Contains("USER_Nachlieferung") Then
                             If Not ConversionHelper.ToBoolean(belPos.UserDefinedProperty("USER_Nachlieferung")) _
                             AndAlso belPos.Parent.UserProperties.Contains("USER_Teilmengenlieferung") _
-                            AndAlso Not ConversionHelper.ToBoolean(belPos.Parent.UserProperties("USER_Teilmengenlieferung")) Then
+                            AndAlso Not ConversionHelper.ToBoolean(belPos.Parent.UserProperties("USER_Teilmengenlieferung").Value) Then
                                 belPosCnt = belPosCnt + 1
                             End If
 
@@ -516,7 +516,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                         If belPos.UserProperties.Contains("USER_Nachlieferung") Then
                             If Not ConversionHelper.ToBoolean(belPos.UserDefinedProperty("USER_Nachlieferung")) _
                             AndAlso belPos.Parent.UserProperties.Contains("USER_Teilmengenlieferung") _
-                            AndAlso Not ConversionHelper.ToBoolean(belPos.Parent.UserProperties("USER_Teilmengenlieferung")) Then
+                            AndAlso Not ConversionHelper.ToBoolean(belPos.Parent.UserProperties("USER_Teilmengenlieferung").Value) Then
                                 belPosCnt = belPosCnt + 1
                             End If
                         End If
