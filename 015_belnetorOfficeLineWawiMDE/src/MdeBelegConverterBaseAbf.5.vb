@@ -331,6 +331,9 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
             For Each stueckPrim As BelegStueckliste In stueck.Stuecklisten
                 'Artikel
                 'Mde-Belegpositionen
+                If stueckPrim.Lagerplatz Is Nothing Then
+                    stueckPrim.Lagerplatz = New LagerPositionCollection()
+                End If
                 If stueckPrim.Lagerplatz.Count = 0 Then 'kein Lagerplatzliste vorhanden
                     'Prüfen, ob es PPS-Ressourcen sind
                     If istFert = True Then
