@@ -419,12 +419,11 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                         ' ... und auch ErfassungsModus berücksichtigen
                         If MdeBelegarten.MdeBelegartIstEK(Me.Man, myMdeBeleg.MdeBelegKennzeichen) Or MdeBelegarten.MdeBelegartIstVK(Me.Man, myMdeBeleg.MdeBelegKennzeichen) Then
 
-                            ' When a new location is given, it is compared with the source
-                            ' location. The found position's own location then takes no part
-                            ' in the match.
+                            ' When a new location is given, the found position's location is
+                            ' compared with it instead of with the source location.
                             If lagerplatzIdNeu > 0 Then
                                 ' Lagerplatz
-                                If istGleichePos Then istGleichePos = mdePosSource.LagerplatzID = lagerplatzIdNeu
+                                If istGleichePos Then istGleichePos = mdePosFound.LagerplatzID = lagerplatzIdNeu
                             Else
                                 ' Lagerplatz
                                 If istGleichePos Then istGleichePos = mdePosSource.LagerplatzID = mdePosFound.LagerplatzID
@@ -436,7 +435,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
 
                             If herkunftslagerplatzIdNeu > 0 Then
                                 ' Lagerplatz Herkunft
-                                If istGleichePos Then istGleichePos = mdePosSource.HerkunftsLPKennung = herkunftslagerplatzIdNeu
+                                If istGleichePos Then istGleichePos = mdePosFound.HerkunftsLPKennung = herkunftslagerplatzIdNeu
                             Else
                                 ' Lagerplatz Herkunft
                                 If istGleichePos Then istGleichePos = mdePosSource.HerkunftsLPKennung = mdePosFound.HerkunftsLPKennung
@@ -446,7 +445,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                             ' value when one is given.
                             If ziellagerplatzIdNeu > 0 Then
                                 ' Lagerplatz Ziel
-                                If istGleichePos Then istGleichePos = mdePosSource.LagerplatzID = ziellagerplatzIdNeu
+                                If istGleichePos Then istGleichePos = mdePosFound.LagerplatzID = ziellagerplatzIdNeu
                             Else
                                 ' Lagerplatz Ziel
                                 If istGleichePos Then istGleichePos = mdePosSource.LagerplatzID = mdePosFound.LagerplatzID
@@ -484,7 +483,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                     With mdePos
                         ' On a match, quantities, price and discount amount are added to the
                         ' found position.
-                        .Menge = .Menge + mdePosSource.Menge
+                        .Menge = .Menge + CDec(mdePosSource.Menge * teilmengeFaktor)
                         ' The factor is a Double, so the scaled value goes through CDec before
                         ' it is added to the Decimal field. With a source MengeBasis of 10 and
                         ' a factor of 0.5, 5 is added.
