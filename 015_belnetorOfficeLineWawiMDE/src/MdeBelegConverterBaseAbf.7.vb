@@ -152,10 +152,10 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
         End If
 
         Dim referenz As MdePositionReferenz
-        ' Without a BOM part the lookup ignores ReferenzBelPosStId, so any reference already
-        ' held for this document line is reused, including one written for a part.
+        ' Without a BOM part argument the lookup matches ReferenzBelPosStId against the
+        ' element's own part handle, or 0 for a plain document line.
         If stueck Is Nothing Then
-            referenz = mdePos.MdePosReferenzen.FirstOrDefault(Function(r As MdePositionReferenz) r.ReferenzTyp = referenzTyp AndAlso r.ReferenzBelPosId = belegPos.Handle)
+            referenz = mdePos.MdePosReferenzen.FirstOrDefault(Function(r As MdePositionReferenz) r.ReferenzTyp = referenzTyp AndAlso r.ReferenzBelPosId = belegPos.Handle AndAlso r.ReferenzBelPosStId = If(posElement.istBelegPosition, 0, posElement.Handle))
         Else
             referenz = mdePos.MdePosReferenzen.FirstOrDefault(Function(r As MdePositionReferenz) r.ReferenzTyp = referenzTyp AndAlso r.ReferenzBelPosId = belegPos.Handle AndAlso r.ReferenzBelPosStId = stueck.Handle)
         End If
