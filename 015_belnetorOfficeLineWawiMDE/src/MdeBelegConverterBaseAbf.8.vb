@@ -82,9 +82,9 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
 
           End If
 
-          ' If BehaviourConfiguration is Nothing, the comparison yields Nothing, which If treats
-          ' as False. The Else branch then trims positions without asking.
-          If BehaviourConfiguration?.VorhandeneFreigabenAusSollbelegenEntfernenWithoutMessage = False Then
+          ' A Nothing BehaviourConfiguration counts as False, so only an explicit True reaches
+          ' the Else branch, which trims positions without asking.
+          If Not If(BehaviourConfiguration?.VorhandeneFreigabenAusSollbelegenEntfernenWithoutMessage, False) Then
             ' Fehlermeldung anzeigen
             If Not allBelege Then
               ' With messages suppressed there is no way to confirm, so an existing release is
@@ -140,7 +140,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
             Return result
           End If
 
-          If BehaviourConfiguration?.VorhandeneFreigabenAusSollbelegenEntfernenWithoutMessage = False Then
+          If Not If(BehaviourConfiguration?.VorhandeneFreigabenAusSollbelegenEntfernenWithoutMessage, False) Then
             ' Fehlermeldung anzeigen
             If allBelege = False Then
               If SuppressMessages = False Then
@@ -278,43 +278,8 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
 
       Dim countDeleted As Integer = 0
 
-      Dim stbMdeBeleg As New StringBuilder
-      stbMdeBeleg.AppendFormat("(abaMdeBelege.Mandant = {0})", Man.Id)
-      stbMdeBeleg.Append(" AND (abaMdeBelege.IstSollbeleg = -1)")
-      ' Only the no-delete setting narrows the search to this order's reference type and
-      ' ReferenzBelID. With NUR_AUTOFREIGABE or ALLE_BELEGE the WHERE holds only client,
-      ' target-document, auto-release and document-type conditions. referenzPosIdList never
-      ' enters this query.
-      If deleteAutoFreigaben = MdeEnum.MDE_BELEGFREIGABE_DELETE_BELEGE.MDE_BELEGFREIGABE_DELETE_BELEGE_KEINE Then
-        If Not String.IsNullOrEmpty(erfassungsartKz) Then
-          stbMdeBeleg.AppendFormat(" AND (abaMdeBelege.ReferenzTyp = {0})", SqlStrings.ToSqlString(erfassungsartKz))
-        End If
-        stbMdeBeleg.AppendFormat("  AND (abaMdeBelege.ReferenzBelID = {0})", referenzBelId)
-      End If
-      If Not String.IsNullOrEmpty(clauseAutoFreigabe) Then
-        stbMdeBeleg.AppendFormat(" AND ({0})", clauseAutoFreigabe)
-      End If
-      If Not String.IsNullOrEmpty(clauseBelArt) Then
-        stbMdeBeleg.AppendFormat(" AND ({0})", clauseBelArt)
-      End If
-
-      Dim stbSQL As New StringBuilder
-      ' DISTINCT is needed because the join returns one row per position reference. Without it,
-      ' the same header would be deleted once per reference.
-      stbSQL.Append("SELECT DISTINCT abaMdeBelege.MachineID, abaMdeBelege.SessionID, abaMdeBelege.MdeBelID")
-      stbSQL.Append(" FROM abaMdeBelege")
-      stbSQL.Append(" INNER JOIN abaMdeBelegePositionenReferenz")
-      stbSQL.Append(" ON abaMdeBelege.Mandant = abaMdeBelegePositionenReferenz.Mandant")
-      stbSQL.Append(" AND abaMdeBelege.MachineID = abaMdeBelegePositionenReferenz.MachineID")
-      stbSQL.Append(" AND abaMdeBelege.SessionID = abaMdeBelegePositionenReferenz.SessionID")
-      stbSQL.Append(" AND abaMdeBelege.MdeBelID = abaMdeBelegePositionenReferenz.MdeBelID")
-      stbSQL.AppendFormat(" WHERE {0}", stbMdeBeleg.ToString)
-      ' Sorting keeps deletions grouped by machine and session, with the newest MdeBelID first
-      ' within each group.
-      stbSQL.Append(" ORDER BY abaMdeBelege.MachineID, abaMdeBelege.SessionID, abaMdeBelege.MdeBelID DESC")
-
       ' MdeBelege mit Freigabepositionen löschen
-      Using reader As IGenericReader = CType(Man.MainDevice, GenericDevice).GenericConnection.ExecuteReader(stbSQL.ToString)
+      Using reader As IGenericReader = DataAccess.MdeBelegFreigabeDataProvider.MdeSollbelegeKeySelectCommand(Man, erfassungsartKz, referenzBelId, referenzPosIdList, False, False, "", stbOptional).ExecuteReader
         ' In auto-release mode, no rows means there is nothing to remove, which counts as
         ' success. Rows combined with the no-delete setting fail the caller instead.
         If ModeAutoFreigabe = MdeEnum.MDE_BELEGFREIGABE_AUTO_IMPORT_MODES.MDE_BELEGFREIGABE_AUTO_IMPORT_MODE_AUTOFREIGABE Then
@@ -447,6 +412,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
           Dim SessionId = reader.GetInt32("SessionID")
           Dim mdeBelID = reader.GetInt64("MdeBelID")
           Dim mdeSollbeleg = New MdeBeleg
+          Try
           mdeSollbeleg.Initialize(Man, Belegjahr)
           ' A failed load throws and ends the loop. Documents handled earlier in the loop keep
           ' their changes.
@@ -480,7 +446,9 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
             End If
           End If
 
-          mdeSollbeleg.Dispose()
+          Finally
+            mdeSollbeleg.Dispose()
+          End Try
 
           ' Counts every document touched, both trimmed-and-saved and deleted, so the later
           ' message reports both.
