@@ -49,6 +49,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                 ' Positions marked done release nothing and are not added to the running total.
                 If pos.IstErledigt Then
                     lieferMenge = 0
+                    vorPosMengenBeleg.TryGetValue(pos.VorgangspositionsHandle, vorrausPosMenge)
                 Else
                     'Menge ermitteln
                     Dim selectCommand As String
