@@ -312,6 +312,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                 End If
             End If
         Catch
+            Throw
         End Try
     End Sub
 
@@ -350,12 +351,17 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                         ' collective release.
                         If MdeBeleg.MdePositionenAll.Any(Function(p) p.Menge <> 0D) Then
                             Dim mdeBelege As MdeBelege = MdeSammelbelegAufloesen(Man, MdeBeleg)
+                            Dim vorherigerBeleg As MdeBeleg = Nothing
                             For Each einzelBeleg As MdeBeleg In mdeBelege
+                                If vorherigerBeleg IsNot Nothing Then
+                                    vorherigerBeleg.Errors.CopyTo(Errors)
+                                End If
                                 ' MdeBeleg is replaced by each split document in turn; after
                                 ' the loop it holds the last one, whose errors and end
                                 ' timestamp are used below.
                                 MdeBeleg = einzelBeleg
                                 Call SaveMdeSollbeleg(CType(qBeleg, Object))
+                                vorherigerBeleg = einzelBeleg
                             Next
                         End If
                     Else
