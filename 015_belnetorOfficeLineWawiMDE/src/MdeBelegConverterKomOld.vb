@@ -341,10 +341,9 @@ Public Class MdeBelegConverterKomOld
                     'Mengenaktualisierung
 
                     With MdePosRef
-                        ' Here the full source base quantity is scaled, without deducting the
-                        ' processed quantity. Example: base 10, processed 4, factor 0.5 adds 5 to
-                        ' the reference but 3 to the position.
-                        .MengeBasis += CType(mdePosSource.MengeBasis * teilmengeFaktor, Decimal)
+                        ' Same open-quantity formula as for the position. Example: base 10,
+                        ' processed 4, factor 0.5 adds 3 to the reference and to the position.
+                        .MengeBasis += CType((mdePosSource.MengeBasis - teilmengeBasis) * teilmengeFaktor, Decimal)
                         .Menge = artikelHelper.GetMenge(.MengeBasis, .Parent.MengeArt)
 
                         If MdeBelegarten.MdeBelegartSollChargenModus(_man, _mdeBeleg.MdeBelegKennzeichen) > 0 Then
@@ -526,10 +525,11 @@ Public Class MdeBelegConverterKomOld
                     'Commentare siehe: Sub SetMdePosLagerplatz
                     If MdeBelegarten.MdeBelegartIstEK(_man, _mdeBeleg.MdeBelegKennzeichen) Or _
                         MdeBelegarten.MdeBelegartIstVK(_man, _mdeBeleg.MdeBelegKennzeichen) Then
-                        ' With a bin override, the source must already lie on that bin. Without
-                        ' one, both positions must share the same bin.
+                        ' With a bin override, the source and the picking position must already lie
+                        ' on that bin. Without one, both positions must share the same bin.
                         If lagerplatzIdNeu > 0 Then
                             If mdePosExists Then mdePosExists = (mdePosSource.LagerplatzID = lagerplatzIdNeu)
+                            If mdePosExists Then mdePosExists = (mdeBelPos.LagerplatzID = lagerplatzIdNeu)
                         Else
                             If mdePosExists Then mdePosExists = (mdePosSource.LagerplatzID = mdeBelPos.LagerplatzID)
                         End If
@@ -538,12 +538,14 @@ Public Class MdeBelegConverterKomOld
                             MdeBelegarten.MdeBelegartIstPPS(_man, _mdeBeleg.MdeBelegKennzeichen) Then
                         If ziellagerplatzIdNeu > 0 Then
                             If mdePosExists Then mdePosExists = (mdePosSource.LagerplatzID = ziellagerplatzIdNeu)
+                            If mdePosExists Then mdePosExists = (mdeBelPos.LagerplatzID = ziellagerplatzIdNeu)
                         Else
                             If mdePosExists Then mdePosExists = (mdePosSource.LagerplatzID = mdeBelPos.LagerplatzID)
                         End If
                     Else
                         If lagerplatzIdNeu > 0 Then
                             If mdePosExists Then mdePosExists = (mdePosSource.LagerplatzID = lagerplatzIdNeu)
+                            If mdePosExists Then mdePosExists = (mdeBelPos.LagerplatzID = lagerplatzIdNeu)
                         Else
                             If mdePosExists Then mdePosExists = (mdePosSource.LagerplatzID = mdeBelPos.LagerplatzID)
                         End If
