@@ -114,7 +114,7 @@ Public Class MdeBelegConverterVersandVk
     ''' <param name="allBelege">Legt fest, ob alle Belege des Konverters freigegeben werden sollen (s.u. MdeKonverter)</param>
     Public Overrides Function BelegFreigabeAbf(ByVal belIdList As String, ByVal posMode As MdeEnum.MDE_BELEGFREIGABE_POS_MODES, ByVal posIdList As String, ByVal allBelege As Boolean, ByVal mdeUser4Beleg As String) As Boolean
 
-        Dim bReturn As Boolean
+        Dim bReturn As Boolean = True
         Dim sCurrentVersandarten As String = String.Empty
         Dim sCurrentArbelPosIDList As String = String.Empty
         Dim hasError As Boolean = False
@@ -302,11 +302,11 @@ Public Class MdeBelegConverterVersandVk
 
                     ' MdeBeleg was cleared at the start of this group, so the previous group's
                     ' document is not reused.
-                    bReturn = BelegFreigabe(sCurrentVersandarten, sCurrentArbelPosIDList, posMode, allBelege, mdeUser4Beleg)
+                    bReturn = BelegFreigabe(sCurrentVersandarten, sCurrentArbelPosIDList, posMode, allBelege, mdeUser4Beleg) AndAlso bReturn
 
                 Next 'Liste mit BelIDs für eine versandart
 
-                Return True
+                Return bReturn
 
             End If
 
@@ -841,9 +841,9 @@ Public Class MdeBelegConverterVersandVk
 
                 If Not Object.Equals(.ReferenzBelId, belegPos.BelegHandle) Then Continue For
                 If Not Object.Equals(.ReferenzBelPosId, belegPos.Handle) Then Continue For
-                If Not Object.Equals(.ReferenzBelPosStId, 0) Then Continue For
                 If (posElement.istBelegPosition) Then
                     'Ref auf Arbeitsbuch
+                    If Not Object.Equals(.ReferenzBelPosStId, 0) Then Continue For
                 Else
                     If Not Object.Equals(.ReferenzBelPosStId, posElement.Handle) Then Continue For
                 End If
