@@ -205,10 +205,11 @@ Partial Public Class MdeBelegHelper
 
         Catch ex As Exception
             ' Every exception ends up here, including the NotImplementedException and the
-            ' OfficeLineException thrown above. It only goes to Debug.Print, which writes
-            ' nothing in a release build. Callers learn about a failure only through the
-            ' entries left in errors.
+            ' OfficeLineException thrown above. It goes to Debug.Print, which writes
+            ' nothing in a release build, and into errors when errors holds no entry yet.
+            ' Callers learn about a failure only through the entries left in errors.
             Debug.Print(String.Format("MdeBelegHelper::getFaBelegForOnlineProduktion (alte Tagesaufträge beenden) - Fehler: {0}", ex.Message))
+            If errors.Count = 0 Then Tools.LogError(ex, errors)
         End Try
 
         belegFa = Nothing
@@ -265,19 +266,22 @@ Partial Public Class MdeBelegHelper
 
                 If erg Then
 
-                    ' Every reference of mdePos is compared with every reference of mdePosA,
-                    ' so the result is True only when all pairs match. Two positions that each
-                    ' hold two different references compare unequal. An empty list on either
-                    ' side leaves the result True.
+                    ' Every reference of mdePos must have an equal reference in mdePosA.
+                    ' An empty list on either side leaves the result True.
                     For Each mdePosRef As MdePositionReferenz In mdePos.MdePosReferenzen
+
+                        Dim refGefunden As Boolean = False
 
                         For Each mdePosRefA As MdePositionReferenz In mdePosA.MdePosReferenzen
 
-                            If erg Then erg = MdePosRefEquals(mdePosRefA, mdePosRef, deep, subKeysOnly)
-                            If erg = False Then Exit For
+                            If MdePosRefEquals(mdePosRefA, mdePosRef, deep, subKeysOnly) Then
+                                refGefunden = True
+                                Exit For
+                            End If
 
                         Next
 
+                        erg = refGefunden OrElse mdePosA.MdePosReferenzen.Count = 0
                         If erg = False Then Exit For
 
                     Next
@@ -324,20 +328,26 @@ Partial Public Class MdeBelegHelper
             Else
 
                 ' Unlike the references in MdePosEquals, the palette lists must have the same
-                ' count before the all-pairs comparison. Two empty lists compare equal.
+                ' count before each palette is looked up in the other list. Two empty lists
+                ' compare equal.
                 If erg Then erg = mdePosRef.CountPaletten() = mdePosRefA.CountPaletten()
 
                 If erg Then
 
                     For Each mdePosRefPal As MdePositionRefPal In mdePosRef.MdePosRefPaletten
 
+                        Dim palGefunden As Boolean = False
+
                         For Each mdePosRefPalA As MdePositionRefPal In mdePosRefA.MdePosRefPaletten
 
-                            If erg Then erg = MdePosRefPalEquals(mdePosRefPal, mdePosRefPalA, keysOnly)
-                            If erg = False Then Exit For
+                            If MdePosRefPalEquals(mdePosRefPal, mdePosRefPalA, keysOnly) Then
+                                palGefunden = True
+                                Exit For
+                            End If
 
                         Next
 
+                        erg = palGefunden
                         If erg = False Then Exit For
 
                     Next
