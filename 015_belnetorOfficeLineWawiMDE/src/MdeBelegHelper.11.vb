@@ -122,7 +122,6 @@ Partial Public Class MdeBelegHelper
 
                         If succeeded Then Exit For
                     Next
-                    If succeeded Then Exit For
                     If Not succeeded Then
                         ' Debug.Print runs only in debug builds. A batch that cannot be fully
                         ' taken back raises no error.
@@ -152,7 +151,6 @@ Partial Public Class MdeBelegHelper
                         End If
                     Next
 
-                    If succeeded Then Exit For
                     If Not succeeded Then
                         Debug.Print("Sustract Seriennummer '{0}' fehlgeschlagen", snPosRef.Seriennummer)
                     End If
@@ -191,7 +189,7 @@ Partial Public Class MdeBelegHelper
 
                                     If palPosEintrag.MengeBasis > 0 Then
                                         foundMengeBasis += palPosEintrag.MengeBasis
-                                        palPosEintrag.Menge = 0
+                                        palPosEintrag.MengeBasis = 0
                                     End If
                                 End If
                                 If foundMengeBasis >= palPosRef.MengeBasis Then
@@ -210,7 +208,6 @@ Partial Public Class MdeBelegHelper
                         End If
                         If succeeded Then Exit For
                     Next
-                    If succeeded Then Exit For
                     If Not succeeded Then
                         Debug.Print("Sustract Versandeinheit '{0}' fehlgeschlagen, nur Menge '{1}' von '{2}' entfernt", palPosRef.Versandeinheit, foundMengeBasis, palPosRef.MengeBasis)
                     End If
