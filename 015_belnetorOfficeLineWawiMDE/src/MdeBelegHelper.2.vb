@@ -157,13 +157,15 @@ Partial Public Class MdeBelegHelper
             If _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftAuslagerungsmethode = 10 Then ' Einfache Auslagerung, es wird auf den HauptWarenausgangslagerplatz eingelagert
                 lLpId = lFunctions.HauptWarenausgangsLagerplatz() 'HauptWarenausgangsLagerplatz befüllen
             ElseIf _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftAuslagerungsmethode = 20 Then  'auf den Entnahmeplatz der ersten Artikelposition wird eingelagert
-                lLpId = VorbereiteterMdeBeleg.MdePositionen.FirstOrDefault(Function(x) x.lPosType = MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel).LagerplatzID
+                Dim oErsteArtPos As MdeBelegPosition = VorbereiteterMdeBeleg.MdePositionen.FirstOrDefault(Function(x) x.lPosType = MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel)
+                If oErsteArtPos IsNot Nothing Then lLpId = oErsteArtPos.LagerplatzID
             End If
         Else 'WEinlagerung
             If _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftEinlagerungsmethode = 10 Then
                 lLpId = lFunctions.HauptWareneingangsLagerplatz()  '' hauptwareneigangslagerplatz befüllen
             ElseIf _man.PropertyManager.PropertiesAllUsers.LagerwirtschaftEinlagerungsmethode = 20 Then
-                lLpId = VorbereiteterMdeBeleg.MdePositionen.FirstOrDefault(Function(x) x.lPosType = MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel).LagerplatzID
+                Dim oErsteArtPos As MdeBelegPosition = VorbereiteterMdeBeleg.MdePositionen.FirstOrDefault(Function(x) x.lPosType = MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel)
+                If oErsteArtPos IsNot Nothing Then lLpId = oErsteArtPos.LagerplatzID
             End If
 
         End If
