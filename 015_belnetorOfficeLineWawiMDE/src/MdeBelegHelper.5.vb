@@ -26,6 +26,7 @@ Partial Public Class MdeBelegHelper
         Dim psBehaviorConfig As BehaviorConfiguration = Me.PalettenManager.BehaviorConfig '(zu restaurierende) Original-BehaviorConfig merken
         Dim psBehaviorConfigSubPositionenMerker As BehaviorConfiguration = Nothing 'BehaviorConfig für evtl. Stueckliste Merker
         Dim psBehaviorConfigMaterial As BehaviorConfiguration = Nothing 'BehaviorConfig für evtl. Stueckliste Material-Transaktion
+        Dim bBehaviorConfigPushed As Boolean = False
 
         If (mdePos Is Nothing) Then Throw New ArgumentNullException("mdePos")
 
@@ -47,6 +48,7 @@ Partial Public Class MdeBelegHelper
             '------------------------------
 
             Me.PalettenManager.PushBehaviorConfig(psBehaviorConfigSubPositionenMerker)
+            bBehaviorConfigPushed = True
 
             'Productive Rueckmeldungen auf dem Fertigungsauftrag durchführen
             'Lagerplatz merken
@@ -402,6 +404,10 @@ Partial Public Class MdeBelegHelper
         Catch exError As Exception
             ' Every exception thrown above, including 25020, ends here. It is logged to Errors and
             ' the method returns False.
+            If bBehaviorConfigPushed Then
+                Me.PalettenManager.PopBehaviorConfig() 'BehaviorConfig wieder auf Original
+                Me.PalettenManager.PushBehaviorConfig(psBehaviorConfig)
+            End If
             belnetor.OfficeLine.Integration.Tools.LogError(exError, Errors)
             Return False
         End Try
