@@ -33,10 +33,10 @@ Partial Public Class MdeBelegHelper
 
         For Each palPos In pal.Positionen
             mdePos = VorbereiteterMdeBeleg.addPosition()
-            ' The quantity type is copied from the new MDE position onto the pallet position, not
+            ' The quantity type is copied from the pallet position onto the new MDE position, not
             ' the other way.
-            palPos.Mengeart = mdePos.MengeArt
             mdePos.InitArtikel(palPos.Artikelnummer, palPos.AuspraegungID, True)
+            mdePos.MengeArt = palPos.Mengeart
             mdePos.MengeBasis = palPos.MengeBasis
             mdePos.Menge = palPos.Menge
             posRef = mdePos.addMdePositionReferenz()
@@ -351,6 +351,9 @@ Partial Public Class MdeBelegHelper
                             Exit For
                         End If
                     Next
+                    If keineEindeutigeCharge Then
+                        Exit For
+                    End If
                 Next
             End If
             If Not String.IsNullOrEmpty(stkCharge) Then
