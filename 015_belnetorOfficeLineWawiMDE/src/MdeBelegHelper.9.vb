@@ -63,7 +63,7 @@ Partial Public Class MdeBelegHelper
                     palettePos = pal.Positionen.Where(Function(pp) pp.Artikelnummer = artikelnummer AndAlso pp.AuspraegungID = auspraegungId).First
                     stid = palettePos.StID
                     referenzstid = palettePos.ReferenzStID
-                Case pal.Positionen.Count >= 1 AndAlso pal.Positionen.Where(Function(pp) pp.Artikelnummer <> artikelnummer OrElse pp.AuspraegungID <> auspraegungId).ToList.Count = 0
+                Case pal.Positionen.Count >= 1 AndAlso pal.Positionen.Where(Function(pp) pp.Artikelnummer = artikelnummer AndAlso pp.AuspraegungID = auspraegungId).ToList.Count = 0
                     Return Nothing
                 Case pal.Positionen.Count > 1 AndAlso pal.Positionen.Where(Function(pp) pp.Artikelnummer = artikelnummer AndAlso pp.AuspraegungID = auspraegungId).ToList.Count > 1
                     ' With several positions of the same article and variant, addMehrere lets
@@ -151,6 +151,8 @@ Partial Public Class MdeBelegHelper
                 Dim dpkToQuery As IList(Of String) = dpk
                 Dim dsnToQuery As IList(Of String) = dsn
                 Dim ttStep As Integer = 1
+                Dim positionFixed As Boolean = paletteExists
+                Dim firstStid As Integer = stid
 
                 Do
                     ' For a non-negative bestandsWirkung the first pass starts at step 2, so
@@ -183,7 +185,7 @@ Partial Public Class MdeBelegHelper
 
                             ' Once a single position is known, rows for any other
                             ' StID/ReferenzStID pair are skipped.
-                            If paletteExists Then
+                            If positionFixed Then
                                 If stid = stid_test AndAlso referenzstid = referenzstid_test Then
                                     'okay
                                 Else
@@ -199,6 +201,7 @@ Partial Public Class MdeBelegHelper
                             If Me.FillPaletteLagerposition(versandeinheit0, belegjahr0, stid, referenzstid, lagerposClone, bestandsWirkung, xrd2, lagerPosImportiert, palettenLagerpositionen) Then
                                 If paletteExists = False Then
                                     paletteExists = True
+                                    firstStid = stid_test
                                 End If
                             End If
 
@@ -216,6 +219,7 @@ Partial Public Class MdeBelegHelper
                     If ttarget Then Exit Do
                     ttStep = ttStep + 1
                 Loop While ttStep <= 3
+                stid = firstStid
             End If
 
             If paletteExists = False Then Return Nothing
