@@ -325,12 +325,10 @@ Partial Public Class MdeBelegHelper
                     For Each ref In pos.MdePosReferenzen
                         If ref.MdePosRefChargen.Count > 0 Then
                             For i = ref.MdePosRefChargen.Count - 1 To 0 Step -1
-                                For Each refCh As MdePositionRefCh In ref.MdePosRefChargen
-                                    If String.IsNullOrEmpty(refCh.Charge) Then
-                                        ref.MdePosRefChargen.RemoveAt(i)
-                                        Exit For
-                                    End If
-                                Next
+                                Dim refCh As MdePositionRefCh = ref.MdePosRefChargen(i)
+                                If String.IsNullOrEmpty(refCh.Charge) Then
+                                    ref.MdePosRefChargen.RemoveAt(i)
+                                End If
                             Next
                         End If
                     Next
@@ -339,12 +337,10 @@ Partial Public Class MdeBelegHelper
                     For Each ref In pos.MdePosReferenzen
                         If ref.MdePosRefSeriennummern.Count > 0 Then
                             For i = ref.MdePosRefSeriennummern.Count - 1 To 0 Step -1
-                                For Each refSN In ref.MdePosRefSeriennummern
-                                    If String.IsNullOrEmpty(refSN.Seriennummer) Then
-                                        ref.MdePosRefSeriennummern.RemoveAt(i)
-                                        Exit For
-                                    End If
-                                Next
+                                Dim refSN = ref.MdePosRefSeriennummern(i)
+                                If String.IsNullOrEmpty(refSN.Seriennummer) Then
+                                    ref.MdePosRefSeriennummern.RemoveAt(i)
+                                End If
                             Next
                         End If
                     Next
