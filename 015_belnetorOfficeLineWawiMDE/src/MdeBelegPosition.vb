@@ -1216,11 +1216,10 @@ Partial Public Class MdeBelegPosition
                 _mdeBelPosStID = Value
 
                 Dim _pos As MdeBelegPosition
-                ' Children receive the same father id as this position, not this position's
-                ' own id.
+                ' Children keep this position's own id as their father id.
                 For Each _pos In Stueckliste
 
-                    _pos.MdeBelPosStID = Value
+                    _pos.MdeBelPosStID = _mdeBelPosId
 
                 Next
             End If
@@ -1447,6 +1446,8 @@ Partial Public Class MdeBelegPosition
 
                     returnValue = True
                 Else
+                    ds.Close()
+                    ds.Dispose()
                     returnValue = False
                 End If
             ElseIf ConversionHelper.ToInt32(_man.PropertyManager.GetValue(250200401)) = 1 Or istArtikelnummer Then
@@ -1469,6 +1470,8 @@ Partial Public Class MdeBelegPosition
                     ds.Dispose()
                     returnValue = True
                 Else
+                    ds.Close()
+                    ds.Dispose()
                     returnValue = False
                 End If
             End If
@@ -1650,6 +1653,7 @@ Partial Public Class MdeBelegPosition
             ' loads them again.
             If _eigenschaften IsNot Nothing Then
                 _eigenschaften.Dispose()
+                _eigenschaften = Nothing
             End If
             _mdePosReferenzen = Nothing
 
@@ -2299,9 +2303,9 @@ Partial Public Class MdeBelegPosition
 
             Case ArtikelMengenart.ArtikelMengenartVerpackungVK
 
-                ' Here the packaging quantity uses UmrechnungsfaktorVPVK alone.
-                ' ConvertBasisMenge uses the product of the VK and VPVK factors.
-                umgerechneteMenge = ArtikelMengen.Transform(MengeBasis, _umrechnungsfaktorVPVK, False, _dezimalstellenVK)
+                ' As in ConvertBasisMenge, the packaging quantity uses the product of the VK
+                ' and VPVK factors.
+                umgerechneteMenge = ArtikelMengen.Transform(MengeBasis, _umrechnungsfaktorVK * _umrechnungsfaktorVPVK, False, _dezimalstellenVK)
 
             ' An unknown quantity kind yields 0.
             Case Else
@@ -2352,12 +2356,13 @@ Partial Public Class MdeBelegPosition
 
                 If Not foundCharge Or chargenEintrag Is Nothing Then
                     chargenEintrag = New ChargenEintrag
+                    chargenEintrag.Charge = mdePosRefChargen.Charge
+                    chargenEintrag.Menge = mdePosRefChargen.Menge
+
+                    lagerPos.ChargenCollection.Add(chargenEintrag)
+                Else
+                    chargenEintrag.Menge += mdePosRefChargen.Menge
                 End If
-
-                chargenEintrag.Charge = mdePosRefChargen.Charge
-                chargenEintrag.Menge = mdePosRefChargen.Menge
-
-                lagerPos.ChargenCollection.Add(chargenEintrag)
             Next idx
 
             ' Seriennummern übernehmen
