@@ -229,8 +229,9 @@ Public Class MdeBelegarten
                 InitInformations = True
                 Exit Function
             End If
-            _arten = New Dictionary(Of String, MdeBelegart)
+            Dim arten As New Dictionary(Of String, MdeBelegart)
             Dim rs As IGenericRecordset = MdeBelegartDataProvider.getMdeBelegartRecordset(man)
+            Try
             Do Until rs.EOF
                 Dim belegart As New belnetor.OfficeLine.Wawi.MDE.MdeBelegart
                 belegart.Clear()
@@ -241,11 +242,14 @@ Public Class MdeBelegarten
                     belegart.InitSollbelegDetails(man)
                 End If
                 ' A duplicate code makes Add throw, which ends the load.
-                _arten.Add(belegart.Kennzeichen, belegart)
+                arten.Add(belegart.Kennzeichen, belegart)
                 rs.MoveNext()
             Loop
+            Finally
             rs.Close()
             CType(rs, IDisposable).Dispose()
+            End Try
+            _arten = arten
             ' Set only after every row was read. An aborted load keeps the previous id, so the
             ' next call loads again.
             _mandantId = man.Id
