@@ -233,6 +233,7 @@ Partial Public Class MdeBuildAbfBelege
                     abfBeleg.VKFibuHandleWareneinsatz = 0
                     abfBeleg.VKFibuHandleVerrechneteAnzahlung = 0
                     abfBeleg.VKFibuHandleVerrechneteAnzahlungOhneLeistung = 0
+                    abfBeleg.VKFibuHandleVAROhneLeistungFremdwaehrung = 0
                 End If
             Else
                 errMsg = man.ApplicationStateInfo.GetDescriptionSummary()
@@ -401,10 +402,9 @@ Partial Public Class MdeBuildAbfBelege
 
             OnMeterUpdate(New Renlarex.OfficeLine.Engine.TaskMeterUpdateEventArgs)
 
-            ' And binds tighter than Or, so the run counts as successful when there are no errors
-            ' at all, or when auto-processing has no warnings. Any value SaveBeleg returned is
-            ' replaced here.
-            aktualisierenOK = (AutoVerarbeiten And Errors.NumberOfWarnings = 0) Or (Errors.NumberOfErrors = 0)
+            ' The run counts as successful only when SaveBeleg succeeded and, as in Initialize,
+            ' auto-processing has no entries at all, or otherwise there are no errors.
+            aktualisierenOK = aktualisierenOK And If(AutoVerarbeiten, Errors.Count = 0, Errors.NumberOfErrors = 0)
         Catch ex As Exception
 
             ' The exception text goes to MdeBeleg.Errors so it is kept with the document.
