@@ -77,6 +77,7 @@ Partial Public Class MdeBuildAbf
                     If posMain Is Nothing Then
                         '  *** Hauptposition wird eingefügt.
                         ' Creates a new position on the basis of the corresponding data from an external program.
+                        actPos = Nothing
                         Dim abfPos = GetAbfBelegPosition(Man, mdeRef, posErrors, zusammenfassen, IgnoreReferenzBelPosId, mdePos.IstErsatzartikel)
                         If abfPos IsNot Nothing Then
                             If abfPos.istBelegPosition Then
@@ -520,9 +521,9 @@ NextMdeRef:
         End If
         abfPosElement = Nothing
 
-        ' The replacement takes over the original's data and place only when the original position
-        ' was found.
-        If Not MainPos Is Nothing Then
+        ' The replacement takes over the original's data and place only when the original and the
+        ' replacement positions were found.
+        If Not MainPos Is Nothing AndAlso Not ErsatzPos Is Nothing Then
             ' vorher Main und Ersatzartikel
             With ErsatzPos
                 ' The original position is kept on the replacement under VorPosReplaced.
