@@ -170,7 +170,7 @@ Partial Public Class MdeBuildAbf
                     ' new-line steps below (date, price, zero quantity) and is added to the
                     ' document.
                     p = pos.CloneData()
-                    MdeBasicFunctions.PosClearPaletten(man, pos)
+                    MdeBasicFunctions.PosClearPaletten(man, p)
                     p.SetVorgangspositionsReferenz(pos.VorgangspositionsHandle)
                     p.IstEinzelpreisManuell = True
                     pos = Nothing
@@ -211,7 +211,7 @@ Partial Public Class MdeBuildAbf
 
                     ' This applies only when no reference document is given on the reference
                     ' or on its parent.
-                    If mdePosRef.ReferenzBelId = 0 Or mdePosRef.Parent.Parent.ReferenzBelId = 0 Then
+                    If mdePosRef.ReferenzBelId = 0 And mdePosRef.Parent.Parent.ReferenzBelId = 0 Then
                         'Mengeneinheiten übernehmen
                         If mdePosRef.Parent.MengeArt <> pos.Mengenart AndAlso mdePosRef.Parent.MengeArt >= 0 AndAlso mdePosRef.Parent.MengeArt <> 3 Then
 
