@@ -185,7 +185,7 @@ Partial Public Class MdeBuildAbf
 
 			If Not bIsPostError Then
 				If Not (QuellPaletten Is Nothing And ZielPaletten Is Nothing) Then
-					Call Debug.Print(String.Format("Quellpaletten: {0};  Zielpaletten: {1}", QuellPaletten.Count, ZielPaletten.Count))
+					Call Debug.Print(String.Format("Quellpaletten: {0};  Zielpaletten: {1}", If(QuellPaletten Is Nothing, 0, QuellPaletten.Count), If(ZielPaletten Is Nothing, 0, ZielPaletten.Count)))
 				End If
 			End If
 
@@ -203,8 +203,8 @@ Partial Public Class MdeBuildAbf
 				If beleg.Save(Not Me.TrotzWarnungSpeichern) Then
 					If Not Me.MdeBelegHelper.MdeBelegArtHelper.BelegArt.OnlineProduktionModus = MdeEnum.MdeOnlineProduktionModus.None Then
 						Try
-							' A failure here is logged and marks a post error, but it does not
-							' undo the document save that already succeeded.
+							' A failure here is logged and marks a post error, so the
+							' transaction is rolled back together with the document save.
 							MdeOnlineProduktionItemDataProvider.Save(Man, Me.MdeBelegHelper.MdeOnlineProduktionCollection)
 						Catch ex As Exception
 							bIsPostError = True
@@ -278,7 +278,7 @@ Partial Public Class MdeBuildAbf
 
 			Debug.Print("SaveBeleg: Beleg speichern ok")
 
-               If bIsTransaction Then
+               If bIsTransaction And Not bIsPostError Then
                    Man.MainDevice.GenericConnection.CommitTransaction()
                    ' The flag is cleared so the Finally block does not roll back a committed
                    ' transaction.
