@@ -272,7 +272,7 @@ Partial Public Class MdeBuildAbf
 
                     pos.SetVorgangspositionsReferenz(ConversionHelper.ToInt32(.Item("VorPosId")))
 
-                    Dim propInfo As Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", Reflection.BindingFlags.DeclaredOnly)
+                    Dim propInfo As Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.DeclaredOnly)
 
                     ' abaGGVertrag is set only when reflection finds the property. Otherwise the
                     ' order link is still kept.
@@ -315,7 +315,7 @@ Partial Public Class MdeBuildAbf
 
             Dim sql As String
             sql = "" & _
-                 "SELECT VorPosId, GGBestellt, GGGeliefert, GGBerechnet, GGRetour" &
+                 "SELECT *" &
                  " FROM KHKVKVorgaengePositionen WITH (ReadUncommitted) " &
                  " WHERE Artikelnummer=" & SqlStrings.ToSqlString(artikelnummer) & _
                  "   AND AuspraegungID = " & pos.AuspraegungsHandle & _
@@ -339,7 +339,7 @@ Partial Public Class MdeBuildAbf
                     ' Any failure while copying abaGGVertrag is swallowed after the order link has
                     ' already been set.
                     Try
-                        Dim propInfo As Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", Reflection.BindingFlags.DeclaredOnly)
+                        Dim propInfo As Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.DeclaredOnly)
                         propInfo.SetValue(pos, ConversionHelper.ToDecimal(.Item("abaGGVertrag")), Nothing)
                     Catch ex As Exception
 
