@@ -506,6 +506,7 @@ Partial Public Class MdeBuildAbf
             End If
 
         Catch ex As Exception
+            Throw
         Finally
             ToolsErrors.DisposeReader(reader)
         End Try
