@@ -26,9 +26,9 @@ Partial Public Class MdeBuildAbf
 
         MyBase.Initialize(man, belegjahr, mdeBeleg, mdeBeleg.Errors, autoVerarbeiten)
 
-        If Validate() Then
-            Initialize = Me.Errors.Count = 0
-        End If
+        ' The result follows validation and the entries so far; the members below are set in
+        ' any case, because callers go on with Prepare and Execute whatever it returns.
+        Dim ok As Boolean = Validate() AndAlso If(autoVerarbeiten, Me.Errors.Count = 0, Me.Errors.NumberOfErrors = 0)
 
         _abfBelege = New Dictionary(Of String, Beleg)
         _semaphoreAbfZielbelege = New Dictionary(Of String, Semaphore)
@@ -46,7 +46,7 @@ Partial Public Class MdeBuildAbf
             Return False
         End If
 
-        Return True
+        Return ok
     End Function
 
     Public Overrides Sub Message_MessageBox(ByVal sender As Object, ByVal e As Renlarex.OfficeLine.Wawi.Basic.MessageBoxEventArgs)
@@ -168,7 +168,7 @@ Partial Public Class MdeBuildAbf
             If ekLeitBuchung And Not Info.IsNullOrEmpty(MdeBeleg.MdeErfasser) Then
                 bearbeiter = MdeBeleg.MdeErfasser
             Else
-                bearbeiter = GetOLBearbeiter(Man, MdeBeleg.ReferenzBelId, _erfassungsArt)
+                bearbeiter = GetOLBearbeiter(Man, referenzBelId, _erfassungsArt)
 
                 If Info.IsNullOrEmpty(bearbeiter) Then
                     If Not Info.IsNullOrEmpty(MdeBeleg.Bearbeiter) Then
