@@ -71,6 +71,7 @@ Partial Public Class MdeBuildAbfBelege
                     '##################################################################################
 
                     If posMain Is Nothing Then
+                        pos = Nothing
                         Dim ok As ApplicationStateInfo = New ApplicationStateInfo()
                         Dim abfBelPos As AbfBelegPositionsBaseElement = Me.GetAbfBelegPosition(Man, mdePosRef, ok, zusammenfassen, ignorereferenzbelposid, mdePos.IstErsatzartikel)
                         Dim Warningmsg As String
