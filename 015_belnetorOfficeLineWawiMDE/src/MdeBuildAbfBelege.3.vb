@@ -227,7 +227,7 @@ Partial Public Class MdeBuildAbfBelege
                 '
                 If Not (Me.QuellPaletten Is Nothing And Me.ZielPaletten Is Nothing) Then
                     Debug.Print("Quellpaletten: {0};  Zielpaletten: {1}",
-                        Me.QuellPaletten.Count, Me.ZielPaletten.Count)
+                        If(Me.QuellPaletten Is Nothing, 0, Me.QuellPaletten.Count), If(Me.ZielPaletten Is Nothing, 0, Me.ZielPaletten.Count))
                 End If
             End If
 
@@ -532,7 +532,7 @@ Partial Public Class MdeBuildAbfBelege
         End If
         posAlt = Nothing
 
-        If Not positionenHaupt Is Nothing Then
+        If Not positionenHaupt Is Nothing AndAlso Not positionenErsatz Is Nothing Then
             ' SaveBeleg reads this key for each position and marks every successor of the replaced
             ' main position as fulfilled.
             positionenErsatz.GARRITIXProperties.ObjectValues("VorPosReplaced") = positionenHaupt
