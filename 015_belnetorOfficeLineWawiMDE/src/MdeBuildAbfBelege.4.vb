@@ -147,7 +147,7 @@ Partial Public Class MdeBuildAbfBelege
           Dim posClone As BelegPosition = Nothing
           If Renlarex.Settings.OfficeLine.ConfigurationService.CommonSettings.IsDebugMode Then Debug.Print("Einzelpreis/Rabatt geändert, Position clonen")
           posClone = artPos.CloneData()      '  254.11
-          MdeBasicFunctions.PosClearPaletten(man, artPos)    ' nicht clonen, Platten-Seq. nicht übernehmen, bug904
+          MdeBasicFunctions.PosClearPaletten(man, posClone)    ' nicht clonen, Platten-Seq. nicht übernehmen, bug904
           posClone.SetVorgangspositionsReferenz(artPos.VorgangspositionsHandle)
           posClone.IstEinzelpreisManuell = True
           artPos = Nothing
@@ -163,7 +163,7 @@ Partial Public Class MdeBuildAbfBelege
           ' Err.Raise throws, so the Return after it is not reached. The error ends up in the
           ' Catch below, is logged, and the method returns Nothing.
           If Not artPos.Initialize(Renlarex.OfficeLine.Wawi.Tools.Positionstyp.Artikel) Then
-            Err.Raise(5200, "MdeBuildAbfBelege::GetAbfBelegPosition", Renlarex.Core.Tools.StringHelper.ReplaceString(CStr(200), String.Empty, TypeName(artPos) & ".Initialize"))
+            Err.Raise(5200, "MdeBuildAbfBelege::GetAbfBelegPosition", Renlarex.Core.Tools.StringHelper.ReplaceString(MdeConst.LoadResString(200), TypeName(artPos) & ".Initialize"))
             Return Nothing
           End If
           If Not artPos.SetArtikel(mdePosRef.Parent.Artikelnummer, mdePosRef.Parent.AuspraegungID) Then
