@@ -139,10 +139,12 @@ Partial Class MdeBuildAbfBelege
                     End If
                 Next
 
-                pos.SetVorgangspositionsReferenz(vorPosId)
+                pos.SetVorgangspositionsReferenz(Renlarex.Core.Tools.ConversionHelper.ToInt32(rs("VorPosId")))
 
-                Dim lcPropGGVertrag As System.Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", System.Reflection.BindingFlags.DeclaredOnly)
-                lcPropGGVertrag.SetValue(pos, CType(Renlarex.Core.Tools.ConversionHelper.ToDecimal(rs("abaGGVertrag")), Decimal), Nothing)
+                Dim lcPropGGVertrag As System.Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
+                If lcPropGGVertrag IsNot Nothing Then
+                    lcPropGGVertrag.SetValue(pos, CType(Renlarex.Core.Tools.ConversionHelper.ToDecimal(rs("abaGGVertrag")), Decimal), Nothing)
+                End If
             End If
 
         End If
@@ -164,7 +166,7 @@ Partial Class MdeBuildAbfBelege
             artNumStr = pos.Artikelnummer
             ' The sales side reads the order positions directly, without joining document
             ' positions.
-            queryStr = "SELECT VorPosId, GGBestellt, GGGeliefert, GGBerechnet, GGRetour FROM KHKVKVorgaengePositionen WITH (ReadUncommitted) " &
+            queryStr = "SELECT * FROM KHKVKVorgaengePositionen WITH (ReadUncommitted) " &
                        " WHERE Artikelnummer=" & SqlStrings.ToSqlString(artNumStr) &
                        "   AND AuspraegungID = " & pos.AuspraegungsHandle &
                        "   AND VorID=" & vorId &
@@ -193,7 +195,7 @@ Partial Class MdeBuildAbfBelege
                 ' stays.
                 Try
 
-                    Dim lcPropGGVertrag As System.Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", System.Reflection.BindingFlags.DeclaredOnly)
+                    Dim lcPropGGVertrag As System.Reflection.PropertyInfo = GetType(Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition).GetProperty("abaGGVertrag", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public)
                     lcPropGGVertrag.SetValue(pos, CType(Renlarex.Core.Tools.ConversionHelper.ToDecimal(rs("abaGGVertrag")), Decimal), Nothing)
 
                 Catch ex As Exception
