@@ -364,11 +364,11 @@ Partial Public Class MdeBuildAbfBelege
 
             ' After this block, neuLiefertermin is the capture date only when compensation
             ' applies and that date is valid. Otherwise the document's current delivery date
-            ' is kept.
+            ' is kept if valid, else the capture date from above.
             If ekMdeKompensationDatum And DateTimeHelper.IsValidDate(MdeBeleg.Belegdatum) Then
                 neuLiefertermin = MdeBeleg.Belegdatum.Date
 
-            Else
+            ElseIf DateTimeHelper.IsValidDate(Beleg.Liefertermin) Then
                 neuLiefertermin = Beleg.Liefertermin
 
             End If
