@@ -50,6 +50,7 @@ Partial Public Class MdeBuildAbfBelege
 				zuschlag.Sortierung = sortMax
 			End If
 		Catch ex As Exception
+			Global.belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors)
 		Finally
 			ToolsErrors.DisposeReader(mrsBelege)
 		End Try
