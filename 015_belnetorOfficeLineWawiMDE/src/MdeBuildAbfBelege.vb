@@ -256,10 +256,15 @@ Partial Public Class MdeBuildAbfBelege
 
 
             ' A document that is already assigned, for example through the Beleg property, is
-            ' kept as it is. The addIn argument is then not stored and no lock is taken.
+            ' kept as it is. Only the addIn argument is stored and no lock is taken.
             If Not _abfBeleg Is Nothing Then
                 'Beleg wurde schon anderweitig geladen/angelegt
                 'Nur Auftragskopf/Add-In setzen
+                If _abfBeleg.Erfassungsart = CType(4100S, Renlarex.OfficeLine.Wawi.Tools.Erfassungsart) Then
+                    _addInEK = addIn
+                Else
+                    _addInVK = addIn
+                End If
                 Return True
             End If
 
@@ -402,7 +407,7 @@ Partial Public Class MdeBuildAbfBelege
                 If Not BelegTransform(mdeBeleg.ReferenzBelId, True, mdeBeleg) Then
                     'Fehler beim Transformieren des Zielbelegs
                     strMeldung = MdeConst.LoadResString(1111)    'Fehler beim Anlegen des %1Belegs.
-                    strMeldung = Renlarex.Core.Tools.StringHelper.ReplaceString(strMeldung, String.Empty, strAppend)
+                    strMeldung = Renlarex.Core.Tools.StringHelper.ReplaceString(strMeldung, strAppend)
                     Throw New Renlarex.OfficeLine.Shared.OfficeLineException(5400, strMeldung)
                 End If
                 Debug.Print(String.Format("InitAbfBeleg: ABF-Beleg enthält {0} Positionen nach BelegTransform().", Beleg.Positionen.Count))
