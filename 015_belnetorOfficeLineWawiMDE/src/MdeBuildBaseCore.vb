@@ -545,7 +545,7 @@ Public MustInherit Class MdeBuildBaseCore
                 End If
             Else
                 '//nur wenn MDE-Belegart keine Positionsreferenzen nutzt, darf ../BelID des MDE-Belegs gesetzt werden
-                If Not MdeBelegHelper.MdeBelegArtHelper.BelegArt.MitPositionsReferenzen Then
+                If MdeBelegHelper.MdeBelegArtHelper.BelegArt.MitPositionsReferenzen Then
                     Exit Sub
                 End If
                 '//nur bei FA-Belegen darf ../BelID des MDE-Belegs ermittelt und gesetzt werden
@@ -786,6 +786,10 @@ Public MustInherit Class MdeBuildBaseCore
 
         Catch ex As Exception
             Throw
+        Finally
+            If Not PalettenManager Is Nothing Then
+                PalettenManager.IgnoreGARRITIX = _isMdeOhneLagerBestandsPruefung
+            End If
         End Try
 
     End Function
