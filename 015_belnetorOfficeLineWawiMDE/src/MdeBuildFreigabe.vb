@@ -72,6 +72,8 @@ Public Class MdeBuildFreigabe
             Return
         End If
 
+        _errors = Nothing
+
         Try
             Dim existsMdeSollbeleg As Boolean = False
             Dim mdeBelegart As MdeBelegart = Nothing
@@ -150,8 +152,8 @@ Public Class MdeBuildFreigabe
             ''Fehler in allgemeinem OP-Fehlerbehandlungsblock
             belnetor.OfficeLine.Integration.Tools.LogError(ex, faBeleg.Errors)
         Finally
-            ' This runs on every exit, including early returns. Errors is not cleared, so entries
-            ' from earlier calls on this instance are copied again.
+            ' This runs on every exit, including early returns. Errors is cleared at the start of
+            ' each call, so only entries from this call are copied.
             If Errors.Count > 0 Then
                 Errors.CopyTo(faBeleg.Errors)
             End If
@@ -318,10 +320,11 @@ Public Class MdeBuildFreigabe
                     If sollbeleg.Load(reader.GetString("MachineID"), reader.GetInt32("SessionID"), reader.GetInt64("MdeBelID"),
                             MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0) Then
 
+                        Dim fehlerVorher As Integer = faBeleg.Errors.Count
                         FreigabePpsUpdateMdeSollbeleg(faBeleg, sollbeleg, mitUnterFa)
 
                         '' Fix 20773
-                        If sollbeleg.Dirty Then
+                        If sollbeleg.Dirty AndAlso faBeleg.Errors.Count = fehlerVorher Then
                             ' Only changed documents are written back.
                             sollbeleg.Save(MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, False)
                         End If
@@ -420,9 +423,13 @@ Public Class MdeBuildFreigabe
             End Try
 
         Catch ex As Exception
-            ' This Sub never throws. After a failure the caller still saves the document if it is
-            ' Dirty.
+            ' This Sub never throws. After a failure the caller does not save the document.
             belnetor.OfficeLine.Integration.Tools.LogError(ex, faBeleg.Errors)
+        Finally
+            If converter IsNot Nothing Then
+                converter.Dispose()
+                converter = Nothing
+            End If
         End Try
     End Sub
 
