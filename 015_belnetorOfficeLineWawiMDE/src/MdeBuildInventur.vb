@@ -34,7 +34,7 @@ Public Class MdeBuildInventur
     ''' Withdrawals from pallets still in stock. SaveEntnahmeBuchungen books them all in one job.
     ''' </summary>
     Private _lagerEntnahmen As List(Of belnetorLagerplatzBuchung)
-    Private _lagerBestaende As Dictionary(Of Integer, LagerPosition)
+    Private _lagerBestaende As Dictionary(Of Tuple(Of ArtikelHelperOL, Integer), LagerPosition)
     Private _verarbeitetePalettePositionen As Dictionary(Of String, IVBelegePositionenItem) ' key: PalettePosition.CollectionKey -> IVBelegePositionenItem
     Private _ignoreMdePaletten As List(Of MdeInventurIgnoreReplacePalette)
     Private _ignoreMdeSeriennummern As List(Of MdeInventurIgnoreReplaceSerienNr)
@@ -203,14 +203,15 @@ Public Class MdeBuildInventur
     End Function
 
     Private Function GetLagerBestand(artikelHelper As ArtikelHelperOL, platzId As Integer) As LagerPosition
-        If _lagerBestaende.ContainsKey(platzId) Then
-            Return _lagerBestaende(platzId)
+        Dim key As Tuple(Of ArtikelHelperOL, Integer) = Tuple.Create(artikelHelper, platzId)
+        If _lagerBestaende.ContainsKey(key) Then
+            Return _lagerBestaende(key)
         End If
 
         Dim lpBestand As LagerPosition = belnetor.OfficeLine.Integration.LagerHelper.GetLagerPosBestand(Man, artikelHelper, platzId)
-        ' Bin stock is read once per bin ID and reused for the rest of the import.
-        _lagerBestaende.Add(platzId, lpBestand)
-        Return _lagerBestaende(platzId)
+        ' Bin stock is read once per article helper and bin ID and reused for the rest of the import.
+        _lagerBestaende.Add(key, lpBestand)
+        Return _lagerBestaende(key)
     End Function
 
     Private Function GetLagerBuchungen(mdePosPal As MdePositionRefPal) As List(Of belnetorLagerplatzBuchung)
@@ -1260,7 +1261,7 @@ Public Class MdeBuildInventur
                 If mdePos.CountPaletten = 0 Then
                     ' Only positions without pallets are checked, so the same article and bin may
                     ' appear several times when pallets are scanned.
-                    Dim scanKey As String = String.Format("{0}{1}{2}", mdePos.Artikelnummer, mdePos.AuspraegungID, mdePos.LagerplatzID)
+                    Dim scanKey As String = String.Format("{0}:{1}:{2}", mdePos.Artikelnummer, mdePos.AuspraegungID, mdePos.LagerplatzID)
                     If mdePosCache.ContainsKey(scanKey) Then
                         Dim mdePos1 As MdeBelegPosition = mdePosCache(scanKey)
 
@@ -1387,7 +1388,7 @@ Public Class MdeBuildInventur
         _ivBelPositionenSerienNrCache = New Dictionary(Of String, IVBelegePositionenSerienNrItem)
         _verarbeitetePalettePositionen = New Dictionary(Of String, IVBelegePositionenItem)
         _lagerEntnahmen = New List(Of belnetorLagerplatzBuchung)
-        _lagerBestaende = New Dictionary(Of Integer, LagerPosition)
+        _lagerBestaende = New Dictionary(Of Tuple(Of ArtikelHelperOL, Integer), LagerPosition)
         _ignoreMdePaletten = New List(Of MdeInventurIgnoreReplacePalette)
         _ignoreMdeSeriennummern = New List(Of MdeInventurIgnoreReplaceSerienNr)
 
@@ -1404,6 +1405,7 @@ Public Class MdeBuildInventur
         Catch ex As Exception
         End Try
 
+        Return True
     End Function
 
     Public Overrides Sub Execute()
@@ -1458,7 +1460,10 @@ Public Class MdeBuildInventur
             Man.ExecuteGARRITIX(MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildEngineExecuting), garritixExecuting)
             ' Returning here leaves inTrans set, so the Finally block rolls the transaction back
             ' when the GARRITIX hook cancels.
-            If garritixExecuting.Cancel Then Return
+            If garritixExecuting.Cancel Then
+                If Errors.NumberOfErrors = 0 Then Errors.AppendError(25020, "Verarbeitung durch GARRITIX abgebrochen.")
+                Return
+            End If
 
             ' Errors added during the position loop also end up here and prevent the commit. In
             ' automatic mode these include the conflicts found by ValidatePaletten and
