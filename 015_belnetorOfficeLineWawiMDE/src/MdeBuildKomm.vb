@@ -329,6 +329,7 @@ Public Class MdeBuildKomm
 
             If Not hasErrors Then
                 abamde.BusinessLogic.ReservierungHelper.ReservierePalettenForProdAuftrag(Man, MdeBeleg, QuellPaletten, verladePaletten, Errors)
+                If Errors.NumberOfErrors > 0 Then hasErrors = True
             End If
 
             If Not hasErrors Then
@@ -413,6 +414,17 @@ Public Class MdeBuildKomm
                 ' Sets the failed status again, because the first status call may have written
                 ' success before the commit failed.
                 UpdateBelegStatus(False, PalettenManager.KommBelegManager.CurrentKomBeleg.BelID, jobHandle)
+                For r As Integer = 0 To positionen.Count - 1
+                    mdePos = positionen(r)
+                    If mdePos.lPosType = MdeEnum.aoMdePositionsTypen.MdePositionsTypArtikel Then
+                        For t As Integer = 0 To mdePos.MdePosReferenzen.Count - 1
+                            mPosRef = mdePos.MdePosReferenzen(t)
+                            UpdatePosReferenzStatus(False, mPosRef, KomBeleg.BelID, jobHandle, 0)
+                        Next
+                        mPosRef = Nothing
+                    End If
+                Next
+                mdePos = Nothing
 
                 If transOpen Then
                     Debug.Print("Transaktion wird zurückgerollt (Rollback).")
