@@ -677,9 +677,9 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
             If Not Me.MdeBeleg.Errors Is Me.Errors Then Me.Errors.CopyTo(Me.MdeBeleg.Errors)
         End If
         logText &= ControlChars.NewLine & Me.Errors.GetDescriptionSummary
-        Me.MdeProtokoll.AddItem(Me.MdeBeleg, String.Empty, Decimal.Zero, Decimal.Zero, anzahl1, anzahl2, String.Empty, String.Empty, 0, MdeBeleg.Belegdatum, _lagerJob.JobHandle, _lagerJob.JobHandle, MdeBeleg.Belegkennzeichen, MdeBeleg.Belegart, logText)
+        Me.MdeProtokoll.AddItem(Me.MdeBeleg, String.Empty, Decimal.Zero, Decimal.Zero, anzahl1, anzahl2, String.Empty, String.Empty, 0, MdeBeleg.Belegdatum, If(_lagerJob Is Nothing, Nothing, _lagerJob.JobHandle), If(_lagerJob Is Nothing, Nothing, _lagerJob.JobHandle), MdeBeleg.Belegkennzeichen, MdeBeleg.Belegart, logText)
         ' nur falls der (Haupt)Beleg gespeichert wurde, kann sich der status ändern, deshalb nur hier
-        If cancel And (Me.MdeBeleg.BelIdELBELOR > 0 Or Me.MdeBeleg.IstVerarbeitet) Then Me.UpdateBelegStatus(Not cancel, LagerJob.JobHandle, LagerJob.JobHandle)
+        If cancel And (Me.MdeBeleg.BelIdELBELOR > 0 Or Me.MdeBeleg.IstVerarbeitet) Then Me.UpdateBelegStatus(Not cancel, If(_lagerJob Is Nothing, Nothing, _lagerJob.JobHandle), If(_lagerJob Is Nothing, Nothing, _lagerJob.JobHandle))
         Me.SaveBelegStatus()
         Me.MdeProtokoll.Save()
     End Sub
@@ -718,6 +718,7 @@ Public Class MdeBuildLager : Inherits MdeBuildBase
     Private Sub SynchronizeParentPaletten()
 
         'Parentpaletten
+        If PalettenManager Is Nothing Then Exit Sub
 
         'synchronize lagerwirkungen
         For Each mdePos As MdeBelegPosition In Me.MdeBeleg.MdePositionen
