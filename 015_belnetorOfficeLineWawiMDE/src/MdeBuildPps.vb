@@ -80,13 +80,13 @@ Public Class MdeBuildPps
     ''' </summary>
     ''' <remarks></remarks>
     Public Overrides Sub Execute()
-        ' Passes Nothing as error collection, so entries SaveRueckmeldungen appends for failed
-        ' saves end up in a temporary collection; only exceptions reach Me.Errors. No own
-        ' transaction, no status update and no protocol here, and the result does not stop
-        ' closing the orders.
-        SaveRueckmeldungen(Nothing, Nothing, Me.AutoVerarbeiten)
-        ' Wenn definiert, FA beenden.
-        executeFaBeenden()
+        ' Entries SaveRueckmeldungen appends for failed saves go to Me.Errors. No own
+        ' transaction, no status update and no protocol here, and the orders are only
+        ' closed when all feedbacks were saved.
+        If SaveRueckmeldungen(Nothing, Me.Errors, Me.AutoVerarbeiten) Then
+            ' Wenn definiert, FA beenden.
+            executeFaBeenden()
+        End If
     End Sub
 
     Private _buildAbf As MdeBuildAbfBelege
@@ -291,7 +291,7 @@ Public Class MdeBuildPps
                             Dim where As New StringBuilder
                             where.AppendFormat("Mandant = {0} AND BelID = {1}", man.Id, mdePosRef.ReferenzBelId)
                             ueberschreiben = man.MainDevice.GenericConnection.Lookup.RowExists("BelID", "ELBELORPpsFaBelege", where.ToString)
-                            If ueberschreiben Then addToFaBeenden(Me.MdeBeleg.FaBelID)
+                            If ueberschreiben Then addToFaBeenden(mdePosRef.ReferenzBelId)
                         Else
                             ueberschreiben = False
                         End If
@@ -308,7 +308,7 @@ Public Class MdeBuildPps
         End If
 
         If ueberschreiben Then
-            addToFaBeenden(Me.MdeBeleg.FaBelID)
+            If Me.MdeBeleg.FaBelID > 0 Then addToFaBeenden(Me.MdeBeleg.FaBelID)
         Else
             ' prüfung der FA, da order immer aus dem MDE eingelesen wird.
             Me.Errors.AppendError(5507, String.Format(My.Resources.errFAUngueltig, CStr(mdeBeleg.FaBelID)), False)
@@ -570,18 +570,17 @@ Public Class MdeBuildPps
                                 ' The last critical error is captured before AddPalette.
                                 ' Afterwards only a different description counts as new, so
                                 ' errors left by earlier pallets are not logged again.
+                                Dim errorCountBefore As Integer = PalettenManager.Errors.NumberOfErrors
                                 Dim palPosBucheLagerPlatz As IPalettePosition = PalettenManager.AddPalette(pal.PalettePosition, mdePosRef.ToLagerPos, pal.MdePosRefPalCollis.ToColliCollection, Nothing, rm)
 
                                 ' handle errors on adding
-                                If PalettenManager.Errors.Any Then
+                                If PalettenManager.Errors.NumberOfErrors > errorCountBefore Then
                                     ' fetching current error info
                                     Dim lastErrorInfoNew As ApplicationStateInfoItem = PalettenManager.Errors.LastOrDefault(Function(p) p.Severity = ApplicationStateSeverity.Critical)
                                     ' handle only newly recognized errors, not errors from previously added palette
                                     If (lastErrorInfo IsNot Nothing) AndAlso (lastErrorInfoNew IsNot Nothing) Then
-                                        ' Errors.Any stays true for errors left from earlier
-                                        ' pallets or positions. Once the manager holds any
-                                        ' error, this block sets hasError for every later
-                                        ' pallet. The description comparison only decides
+                                        ' This block is only reached when AddPalette added an
+                                        ' error. The description comparison only decides
                                         ' whether a new 5403 entry is logged; equal
                                         ' descriptions log nothing but still fail the
                                         ' position.
@@ -602,7 +601,7 @@ Public Class MdeBuildPps
                                 If palPosBucheLagerPlatz IsNot Nothing Then rm.Meldung = String.Format("{0}: {1}", MdeBasicFunctions.MdeReplaceBezVersandeinheit(Me.Man, "$PaletteLang$"), palPosBucheLagerPlatz.ParentPalette.ToString())
 
                                 ' Mitarbeiternummer aktualisieren
-                                If Not String.IsNullOrWhiteSpace(pal.Palette.HergestelltVonBenutzer) Then rm.Mitarbeiternummer = belnetor.OfficeLine.Integration.BasicFunctions.Mitarbeiternummer(Me.Man, pal.Palette.HergestelltVonBenutzer)
+                                If pal.Palette IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(pal.Palette.HergestelltVonBenutzer) Then rm.Mitarbeiternummer = belnetor.OfficeLine.Integration.BasicFunctions.Mitarbeiternummer(Me.Man, pal.Palette.HergestelltVonBenutzer)
 
                                 ' A pallet whose feedback could not be initialised aborts the
                                 ' remaining pallets of this reference and fails the position.
@@ -752,10 +751,8 @@ Public Class MdeBuildPps
         Catch ex As Exception
             belnetor.OfficeLine.Integration.Tools.LogError(ex, Me.Errors)
 
-            ' Returns the hasError value at the time of the exception. That is True when the
-            ' exception came before any failure was flagged, and False after the explicit
-            ' throws for an unknown report type or a pallet already in stock, which set
-            ' hasError first.
+            ' Any exception fails the position.
+            hasError = True
             Return Not hasError
 
         Finally
