@@ -21,6 +21,7 @@ Public Class MdeBuildPpsKorrektur
 
     Private _faBelegeBeenden As List(Of Integer)
     Private _currentRmId As Integer
+    Private _currentRefPal As MdePositionRefPal
 
     Public Overrides Function Initialize(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal belegjahr As Short, ByVal mdeBeleg As MdeBeleg, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo, ByVal autoVerarbeiten As Boolean) As Boolean
         MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
@@ -48,13 +49,13 @@ Public Class MdeBuildPpsKorrektur
                 ok = Save() = False
             End If
 
-            If ok Then Exit Sub
-
-            ' Orders reopened in PrepareRueckmeldungen are closed again only after Save has
-            ' succeeded. If Save fails, they are not closed here.
+            ' Orders reopened in PrepareRueckmeldungen are closed again whether or not
+            ' preparation and Save have succeeded.
             For Each faBelId As Integer In _faBelegeBeenden
                 PpsHelper.BeendeFertigungsauftrag(Man, faBelId)
             Next
+
+            If ok Then Exit Sub
 
             ok = BeforeOLSave() = False
             If ok Then Exit Sub
@@ -64,6 +65,7 @@ Public Class MdeBuildPpsKorrektur
 
         Catch ex As Exception
             LogError(ex, Errors)
+            ok = True
         Finally
             ' Runs on every path, including cancel and exceptions. Errors are copied into the
             ' document's own collection unless both are the same instance.
@@ -224,9 +226,8 @@ FINISHED:
 
                 For i = oldPaletten.Count - 1 To 0 Step -1
                     Dim oldpalette As Integration.Paletten.IPalette = oldPaletten(i)
-                    ' A clone is kept before each palette is extracted. Clones collected from
-                    ' earlier records that were fully consumed stay in the list and are
-                    ' re-added to the record handled here.
+                    ' A clone is kept before each palette is extracted. The clones are
+                    ' re-added to this same record below.
                     oldIncompatiblPaletten.Add(oldpalette.Clone(True))
 
                     PalettenManager.ExtractPalette(oldpalette.Versandeinheit, oldpalette.Belegjahr, currentRueckmeldung)
@@ -237,7 +238,7 @@ FINISHED:
                 mengeRequired -= Renlarex.OfficeLine.Shared.ArtikelMengen.Transform(removedQty, currentRueckmeldung.UmrechnungsfaktorLme, True, currentRueckmeldung.NksBasis, 0)
 
                 ' Too much was removed. The palette is put back with what remains after
-                ' subtracting the MDE position, and the saved palettes are restored.
+                ' subtracting the MDE position.
                 If mengeRequired < 0 Then
 
                     oldPosPal = PalettenManager.GetPalettePos(mdePosPal.Versandeinheit, mdePosPal.Belegjahr, mdePosPal.StID)
@@ -255,27 +256,27 @@ FINISHED:
 
                     belnetor.OfficeLine.Integration.LagerIntegration.RefreshLagerposBasisMenge(currentRueckmeldung.Lagerplaetze, currentRueckmeldung.UmrechnungsfaktorLme, currentRueckmeldung.NksBasis)
 
-                    For Each oldMove As Integration.Paletten.IPalette In oldIncompatiblPaletten
-                        For Each oldPosition As Integration.Paletten.IPalettePosition In oldMove.Positionen
-                            Dim lPos As wl.LagerPosition = oldPosition.ToLagerPosition()
-                            Dim move As Integration.Paletten.IPalettePosition = PalettenManager.GetPalettePos(oldPosition.Versandeinheit, oldPosition.Belegjahr, oldPosition.StID)
-                            PalettenManager.AddPalette(move, lPos, Nothing, Nothing, currentRueckmeldung)
-                            currentRueckmeldung.MengeGut += lPos.Menge
-                            currentRueckmeldung.Menge += lPos.Menge
-
-                            belnetor.OfficeLine.Integration.LagerIntegration.AddLagerPos(currentRueckmeldung.Lagerplaetze, lPos)
-                        Next
-                    Next
-
-                    ' Cleared so these clones are not added to a later feedback record as
-                    ' well.
-                    oldIncompatiblPaletten.Clear()
-
-                    belnetor.OfficeLine.Integration.LagerIntegration.RefreshLagerposBasisMenge(currentRueckmeldung.Lagerplaetze, currentRueckmeldung.UmrechnungsfaktorLme, currentRueckmeldung.NksBasis)
-
                     mengeRequired -= substractPos.MengeBasis
 
                 End If
+
+                For Each oldMove As Integration.Paletten.IPalette In oldIncompatiblPaletten
+                    For Each oldPosition As Integration.Paletten.IPalettePosition In oldMove.Positionen
+                        Dim lPos As wl.LagerPosition = oldPosition.ToLagerPosition()
+                        Dim move As Integration.Paletten.IPalettePosition = PalettenManager.GetPalettePos(oldPosition.Versandeinheit, oldPosition.Belegjahr, oldPosition.StID)
+                        PalettenManager.AddPalette(move, lPos, Nothing, Nothing, currentRueckmeldung)
+                        currentRueckmeldung.MengeGut += lPos.Menge
+                        currentRueckmeldung.Menge += lPos.Menge
+
+                        belnetor.OfficeLine.Integration.LagerIntegration.AddLagerPos(currentRueckmeldung.Lagerplaetze, lPos)
+                    Next
+                Next
+
+                ' Cleared so these clones are not added to a later feedback record as
+                ' well.
+                oldIncompatiblPaletten.Clear()
+
+                belnetor.OfficeLine.Integration.LagerIntegration.RefreshLagerposBasisMenge(currentRueckmeldung.Lagerplaetze, currentRueckmeldung.UmrechnungsfaktorLme, currentRueckmeldung.NksBasis)
 
 
             Loop
@@ -345,6 +346,7 @@ FINISHED:
                             End If
 
                         Else
+                            _currentRefPal = mdePosPal
                             CreateMaterialRueckmeldung(mdeposRef, Math.Abs(joinedMenge))
                         End If
 
@@ -473,6 +475,7 @@ FINISHED:
         Dim newRueckmeldung As Rueckmeldung = mdePosRef.InitPpsRueckmeldung(MdeBeleg.FaBelID, mengeRequired, Errors, "")
 
         For Each mdePosRefPal As MdePositionRefPal In mdePosRef.MdePosRefPaletten
+            If mdePosRefPal IsNot _currentRefPal Then Continue For
             ' Each palette gets its position quantity minus the MDE position's quantity.
             Dim palPosNew As wl.LagerPosition = belnetor.OfficeLine.Integration.LagerIntegration.SubstractLagerPosition(mdePosRefPal.PalettePosition.ToLagerPosition(), mdePosRefPal.Parent.ToLagerPos())
             PalettenManager.AddPalette(mdePosRefPal.PalettePosition, palPosNew, Nothing, Nothing, newRueckmeldung)
