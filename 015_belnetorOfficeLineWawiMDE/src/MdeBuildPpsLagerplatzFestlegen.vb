@@ -259,9 +259,9 @@ Public Class MdeBuildPpsLagerplatzFestlegen
                 Man.MainDevice.GenericConnection.CommitTransaction()
                 autoSave = False
             End If
-            ' Operator precedence aside, saveBelegRead stays False on any exception, because the
+            ' saveBelegRead stays False on any exception, because the
             ' Catch skips this line and a pending rollback resets it.
-            saveBelegRead = AutoVerarbeiten And (Errors.NumberOfWarnings = 0) Or (Errors.NumberOfErrors = 0)
+            saveBelegRead = If(AutoVerarbeiten, (Errors.NumberOfWarnings = 0) And (Errors.NumberOfErrors = 0), Errors.NumberOfErrors = 0)
         Catch ex As Exception
             LogError(ex, Errors)
         Finally
@@ -474,7 +474,7 @@ Public Class MdeBuildPpsLagerplatzFestlegen
                                     ' and 2 give 3.
                                     Case filterLagerItemsByPlatzID(faLagerItems, lagerplatzID, True).Count = 0
                                         'Es gibt zu der FA-Positionsmenge keine Lagerplätze von anderen ABU's
-                                        faLagerItem = _faLagerPosCollection.Add(faBelID, faBelPosID, getMaxPlatzIndex(faLagerItems, faBelID, faBelPosID) + 1, lagerplatzID, False)
+                                        faLagerItem = _faLagerPosCollection.Add(faBelID, faBelPosID, getMaxPlatzIndex(_faLagerPosCollection, faBelID, faBelPosID) + 1, lagerplatzID, False)
                                         ' new item gets dirty
                                         faLagerItem.Dirty = True
                                         faLagerItem.IstNeu = True
