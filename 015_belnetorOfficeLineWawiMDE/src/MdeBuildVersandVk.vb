@@ -206,7 +206,7 @@ Public Class MdeBuildVersandVk
 			inTransaction = True
 
 			If (hasError = False) Then
-				SaveAbfBeleg()
+				If (SaveAbfBeleg() = False) Then hasError = True
 				' Handle is greater than 0 only once the save has assigned one. An exception
 				' while recording the result is ignored.
 				If (Beleg.Handle > 0) Then
@@ -258,9 +258,13 @@ Public Class MdeBuildVersandVk
 			If (hasError = False) Then
 				Dim garritixContext As GarritixContextMdeBuildEngine = New GarritixContextMdeBuildEngine(Me, Me.Errors)
 				' The after-execute hook runs only after the commit, outside the transaction.
-				' An exception here is still recorded as error 25020 and marks the run failed,
-				' although the document is already saved.
-				Man.ExecuteGARRITIX(MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildEngineAfterExecute), garritixContext)
+				' An exception here is recorded as warning 25020 and does not mark the run
+				' failed, because the document is already saved.
+				Try
+					Man.ExecuteGARRITIX(MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildEngineAfterExecute), garritixContext)
+				Catch ex As Exception
+					Me.Errors.AppendWarning(25020, ex.Message)
+				End Try
 			End If
 
 		Catch ex As Exception
@@ -306,7 +310,7 @@ Public Class MdeBuildVersandVk
 			' Finally, so each run reloads them and no loaded document outlives the run.
 			_lieferBelege.Clear()
 
-			Me.InitAbfBeleg()
+			If (Me.InitAbfBeleg() = False) Then Throw New OfficeLineException(My.Resources.ErrInitAbfBelegFailed)
 
 			Dim mdePositionen As MdePositionen = Me.MdeBeleg.MdePositionen
 
@@ -1036,7 +1040,7 @@ Public Class MdeBuildVersandVk
 	Private Sub AddLtPositionen(ByVal pal As IPalette)
 		If (pal Is Nothing) Then Exit Sub
 		' Palettes whose load carrier has no article number add nothing.
-		If (String.IsNullOrWhiteSpace(pal.Ladungstraeger.Artikelnummer)) Then Exit Sub
+		If (pal.Ladungstraeger Is Nothing) OrElse (String.IsNullOrWhiteSpace(pal.Ladungstraeger.Artikelnummer)) Then Exit Sub
 
 		' This reuses the first position in the whole document with this article number,
 		' whichever header it sits under.
