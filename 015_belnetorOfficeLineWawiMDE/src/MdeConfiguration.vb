@@ -33,6 +33,7 @@ Public Class MdeConfiguration
 			If Not _mdeConfigHelper.readConfig() Then
 				' Clearing the helper lets the property getters retry loading on their next
 				' call.
+				belnetor.OfficeLine.Integration.Tools.LogError(New Exception(_mdeConfigHelper.Errors.GetDescriptionSummary), Errors)
 				_mdeConfigHelper.Dispose()
 				_mdeConfigHelper = Nothing
 
@@ -58,6 +59,10 @@ Public Class MdeConfiguration
 			' A missing appSettings key makes Settings(key) return Nothing, so reading .Value
 			' throws and ends up here.
 			belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors)
+			If _mdeConfigHelper IsNot Nothing Then
+				_mdeConfigHelper.Dispose()
+				_mdeConfigHelper = Nothing
+			End If
 			Return False
 		Finally
 
