@@ -24,6 +24,7 @@ Partial Public Class MdeKommLagerFuellen
     ''' Any failure is logged to Errors and not rethrown, so the caller goes on with the next row.
     ''' </summary>
     Private Sub AddLpBestandRecord(ByVal rs As IGenericRecordset)
+        Dim _rs As IGenericRecordset = Nothing
         Try
 
             ' ermittelte Einträge im Lagerplatzbestand mit dem akt. Stand übernehmen
@@ -51,7 +52,7 @@ Partial Public Class MdeKommLagerFuellen
 
             ' WHERE 1=2 returns no rows. The recordset only supplies the table schema for AddNew.
             Dim sql As String = "SELECT * FROM abaTmpMdeKommissionierlagerFuellenBestand WHERE 1=2"
-            Dim _rs As IGenericRecordset = _mandant.MainDevice.GenericConnection.OpenRecordset(sql, False)
+            _rs = _mandant.MainDevice.GenericConnection.OpenRecordset(sql, False)
             _rs.AddNew()
 
             Dim laptopMenge As Decimal
@@ -119,10 +120,17 @@ Partial Public Class MdeKommLagerFuellen
             End With
 
             _rs.Close()
+            _rs = Nothing
 
         Catch ex As Exception
 
             belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors)
+
+        Finally
+
+            If _rs IsNot Nothing Then
+                _rs.Close()
+            End If
 
         End Try
     End Sub
@@ -374,6 +382,7 @@ Partial Public Class MdeKommLagerFuellen
                         _freigabeBelegInBearbeitung.Add(_rsMde.GetString("InBearbeitung"))
                     End If
 
+                    facMeter += 1
                     _rsMde.MoveNext()
                 End While
 
