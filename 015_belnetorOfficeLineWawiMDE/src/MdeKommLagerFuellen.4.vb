@@ -103,10 +103,11 @@ Partial Public Class MdeKommLagerFuellen
             End If
 
             If ArtikelHelperOL Is Nothing Then
-               ' An empty article number leaves the whole method, not just this row. The remaining
-               ' rows are not processed, and the Finally block closes the recordsets and removes
-               ' the meter.
-               Exit Sub
+               ' An empty article number skips just this row. The remaining rows are still
+               ' processed, and the meter advances as for any other row.
+               rsLagerfuehrendeArtikel.MoveNext()
+               RaiseEvent MeterUpdate(Me, New TaskMeterUpdateEventArgs)
+               Continue While
             End If
 
             If ArtikelHelperOL.Lagerfuehrung Then
@@ -242,7 +243,7 @@ Partial Public Class MdeKommLagerFuellen
                            .Item("Verfallsdatum") = MdeChargenFunctions.ChargeGetVerfallsdatum(Mandant, rsLagerfuehrendeArtikel.GetString("Artikelnummer"), rsLagerfuehrendeArtikel.GetInt32("AuspraegungID"), objChargenEintrag.Charge)
 
                            .Item("BestandLager") = objChargenEintrag.Menge
-                           .Item("BestandBasis") = objChargenEintrag.Menge
+                           .Item("BestandBasis") = ArtikelHelperOL.GetMengeBasis(objChargenEintrag.Menge, ArtikelMengenart.Lagermenge)
 
                            .Update()
                         End With
@@ -271,13 +272,17 @@ Partial Public Class MdeKommLagerFuellen
       Finally
 
          ' The normal path sets rsLagerfuehrendeArtikel to Nothing after closing it. This block
-         ' therefore acts only after an exception or the early Exit Sub, and does not close twice.
+         ' therefore acts only after an exception, and does not close twice.
          If rsLagerfuehrendeArtikel IsNot Nothing Then
             rsLagerfuehrendeArtikel.Close()
             rsArtikelLagerbestand.Close()
 
             RaiseEvent MeterRemove(Me, New EventArgs)
 
+         End If
+
+         If rsArtikelLagerbestandChargen IsNot Nothing Then
+            rsArtikelLagerbestandChargen.Close()
          End If
       End Try
 
