@@ -379,6 +379,7 @@ Partial Public Class MdeKommLagerFuellen
 
             If Not (oMdeBelegZielSumme Is Nothing) Then
                 oMdeBelegZielSumme.Dispose()
+                oMdeBelegZielSumme = Nothing
             End If
 
             If Not (oMdeBelegSoll Is Nothing) Then
@@ -412,6 +413,7 @@ Partial Public Class MdeKommLagerFuellen
 
                 End If
                 oMdeBelegSoll.Dispose()
+                oMdeBelegSoll = Nothing
             End If
 
             RaiseEvent MeterRemove(Me, New EventArgs)
@@ -419,6 +421,8 @@ Partial Public Class MdeKommLagerFuellen
         Catch ex As Exception
             ' Every failure, including hook cancellations, is rethrown with the resource text
             ' as a prefix. Only the original message is kept, not the exception itself.
+            If oMdeBelegSoll IsNot Nothing Then oMdeBelegSoll.Dispose()
+            If oMdeBelegZielSumme IsNot Nothing Then oMdeBelegZielSumme.Dispose()
             Throw New OfficeLineException(String.Format("{0} {1}", My.Resources.SollbelegErstellenFehlgeschlagen, ex.Message))
 
         Finally
