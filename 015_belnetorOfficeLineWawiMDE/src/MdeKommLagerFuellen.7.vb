@@ -424,7 +424,7 @@ Partial Public Class MdeKommLagerFuellen
                         ' es ist keine Menge verfügbar; weiter zum nächsten Datensatz
                         If mengeChargeVerfuegbar <= 0 Then Continue For
 
-                        FillSollbelegPosCharge(mdePos, chargenBestandItem.Value, mdePosChangedList, mdePosNeuList)
+                        FillSollbelegPosCharge(mdePos, chargenBestandItem.Value, mdePosNeuList, mdePosChangedList)
                     Next
 
                 Next
@@ -579,7 +579,7 @@ Partial Public Class MdeKommLagerFuellen
                 ' Erkenne, welche Menge in die Referenzmenge fließen kann 
                 ' Dazu muss geprüft werden, welche Menge in der Referenz noch Freiraum hat: Mengebasis - mengeRotable
                 ' Die verwendete Menge kann demnach nicht größer als die noch verfügbare Menge sein
-                Dim mengeActualRef As Decimal = Math.Min(mengeChargeFill, posRef.MengeBasis - mengeRotable)
+                Dim mengeActualRef As Decimal = Math.Min(mengeChargeFill - mengeActual, posRef.MengeBasis - mengeRotable)
 
 
                 ' Ohne Menge wird die nächste Referenz abgehandelt
