@@ -97,7 +97,7 @@ Public Class MdeKommLagerFuellenDataProvider
                                                                 , nMdeQuellbelegartenLieferterminZeitraumTage _
                                                                 , bMitTabName _
                                                                 , istModusKommissionierlagerFuellenMitPickplatz _
-                                                                , False _
+                                                                , bLagerplatzFilterAllePositionen _
                                                                 , lZielLp _
                                                                 , sZiellager _
                                                                 , sZielStandort _
