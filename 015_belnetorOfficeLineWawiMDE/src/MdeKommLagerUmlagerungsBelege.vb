@@ -465,7 +465,7 @@ Public Class MdeKommLagerUmlagerungsBelege
         Dim sLagerortMatchcode As String
         Dim sbHelp As Text.StringBuilder
         Dim sSQL As String, sCaption As String
-        Dim oRs As IGenericRecordset
+        Dim oRs As IGenericRecordset = Nothing
         Dim oMdeBeleg As MDE.MdeBeleg = Nothing
         Dim oMdePos As MDE.MdeBelegPosition = Nothing
         Dim oMdePosRef As MDE.MdePositionReferenz = Nothing
@@ -663,6 +663,15 @@ Public Class MdeKommLagerUmlagerungsBelege
             Call Tools.LogError(ex, Errors)
             Return False
 
+        Finally
+            If oRs IsNot Nothing Then
+                oRs.Close()
+                oRs = Nothing
+            End If
+            If oMdeBeleg IsNot Nothing Then
+                oMdeBeleg.Dispose()
+                oMdeBeleg = Nothing
+            End If
         End Try
     End Function
 
@@ -690,7 +699,7 @@ Public Class MdeKommLagerUmlagerungsBelege
         Dim lCount As Integer
         Dim sSQL As String, sHelp As String, sCaption As String
         Dim sbHelp As Text.StringBuilder
-        Dim oRsBestand As IGenericRecordset, oRs2 As IGenericRecordset
+        Dim oRsBestand As IGenericRecordset = Nothing, oRs2 As IGenericRecordset = Nothing
 
         Try
             sSQL = msGetRecordsourceUmlagerungsBedarf(sQuellbereich, sZielbereich, dtDispotermin, bMitDispoEinkauf)
@@ -751,6 +760,15 @@ Public Class MdeKommLagerUmlagerungsBelege
         Catch ex As Exception
             Call Tools.LogError(ex, Errors)
             Return False
+        Finally
+            If oRs2 IsNot Nothing Then
+                oRs2.Close()
+                oRs2 = Nothing
+            End If
+            If oRsBestand IsNot Nothing Then
+                oRsBestand.Close()
+                oRsBestand = Nothing
+            End If
         End Try
     End Function
 
@@ -872,7 +890,7 @@ Public Class MdeKommLagerUmlagerungsBelege
 
         Dim dQty As Decimal, dBestandMenge As Decimal, dBestandLagerMenge As Decimal
         Dim sSQL As String
-        Dim rsBestand As IGenericRecordset
+        Dim rsBestand As IGenericRecordset = Nothing
 
         Try
             ' The amount still to move, in base units. The query keeps only articles whose net
@@ -948,6 +966,10 @@ Public Class MdeKommLagerUmlagerungsBelege
 
         Catch ex As Exception
             Call Tools.LogError(ex, Errors)
+            If rsBestand IsNot Nothing Then
+                rsBestand.Close()
+                rsBestand = Nothing
+            End If
 
         End Try
     End Sub
@@ -1008,7 +1030,7 @@ Public Class MdeKommLagerUmlagerungsBelege
         sbSql.Append("     )")
         sbSql.Append("     AS SumBestandGesamtBME")
 
-        sbSql.Append(" , (SELECT SUM(ELBELORLagerplatzbestaende.Bestand * ")
+        sbSql.Append(" , ISNULL((SELECT SUM(ELBELORLagerplatzbestaende.Bestand * ")
         sbSql.Append("         CASE (IsNull(ELBELORArtikel.UmrechnungsFaktorLME, 0))")
         sbSql.Append("         WHEN 0 THEN 1")
         sbSql.Append("         ELSE ELBELORArtikel.UmrechnungsFaktorLME")
@@ -1026,7 +1048,7 @@ Public Class MdeKommLagerUmlagerungsBelege
         sbSql.Append("     WHERE ELBELORLagerplatzbestaende.Mandant = ELBELORDispoArtikel.Mandant And ELBELORLagerplatzbestaende.Artikelnummer = ELBELORDispoArtikel.Artikelnummer And ELBELORLagerplatzbestaende.AuspraegungID = ELBELORDispoArtikel.AuspraegungID")
         ' The same sum as above, restricted to stores of the target area.
         sbSql.Append("     AND ELBELORLagerorte.USER_MdeKomBereich = @ZIELBEREICH")
-        sbSql.Append(" ) AS SumBestandZielbereichBME")
+        sbSql.Append(" ), 0) AS SumBestandZielbereichBME")
 
         sbSql.Append(" , (SELECT SUM(ELBELORLagerplatzbestaende.Bestand *")
         sbSql.Append("         CASE (IsNull(ELBELORArtikel.UmrechnungsFaktorLME, 0))")
