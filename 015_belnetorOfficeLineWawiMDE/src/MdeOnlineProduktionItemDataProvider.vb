@@ -6,7 +6,10 @@ Public Class MdeOnlineProduktionItemDataProvider
     ''' </summary>
     Public Shared Sub Save(man As Renlarex.OfficeLine.Engine.Mandant, mdeOnlineProduktionCollection As List(Of MdeOnlineProduktionItem))
         For Each mdeOnlineProduktionItem As MdeOnlineProduktionItem In mdeOnlineProduktionCollection
-            SqlMde.MdeOnlineProduktionItemSaveCommand(man, mdeOnlineProduktionItem).ExecuteNonQuery()
+            Dim cmd As Renlarex.OfficeLine.Data.IGenericCommand = SqlMde.MdeOnlineProduktionItemSaveCommand(man, mdeOnlineProduktionItem)
+            Using cmd.DbCommand
+                cmd.ExecuteNonQuery()
+            End Using
         Next
     End Sub
 
