@@ -295,6 +295,7 @@ Public Class MdePositionRefCh
             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder
             Dim a As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem
             For Each a In Errors.Warnings
+                If sb.Length > 0 Then sb.Append(del)
                 sb.Append(a.Description)
             Next
             Return sb.ToString
@@ -339,6 +340,7 @@ Public Class MdePositionRefCh
             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder
             Dim a As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem
             For Each a In Errors.Errors
+                If sb.Length > 0 Then sb.Append(del)
                 sb.Append(a.Description)
             Next
             Return sb.ToString
@@ -494,7 +496,7 @@ Public Class MdePositionRefCh
             Menge = quellePosCh.Menge
             Charge = quellePosCh.Charge
             Verfallsdatum = quellePosCh.Verfallsdatum
-            Errors.CopyTo(quellePosCh.Errors)
+            quellePosCh.Errors.CopyTo(Errors)
 
             ' Each source analysis is appended as a new analysis under its AnalyseID and takes
             ' this entry's keys as they are at that moment. Analyses already present are kept.
@@ -541,6 +543,7 @@ Public Class MdePositionRefCh
             istGleich = istGleich And Date.Equals(Verfallsdatum, quellePosChRef.Verfallsdatum)
 
             ' Gleichheit der Analysen wird geprüft
+            If Me.MdePosRefChargenAnalysen.Count <> posRefCh.MdePosRefChargenAnalysen.Count Then Return False
             For i As Integer = 0 To posRefCh.MdePosRefChargenAnalysen.Count - 1
                 Dim quellePosAnalyse As MdePositionRefChAnalyse = posRefCh.MdePosRefChargenAnalysen(i)
                 Dim zielPosAnalyse As MdePositionRefChAnalyse = Me.MdePosRefChargenAnalysen(i)
