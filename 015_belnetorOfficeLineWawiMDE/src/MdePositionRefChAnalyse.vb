@@ -358,8 +358,9 @@ Public Class MdePositionRefChAnalyse
     Public ReadOnly Property Warnungen(Optional ByVal del As String = vbCrLf) As String
         Get
             Dim message As New System.Text.StringBuilder()
-            ' Descriptions are joined with no separator between them.
+            ' Descriptions are separated by the given delimiter.
             For Each err As ApplicationStateInfoItem In Errors.Warnings
+                If message.Length > 0 Then message.Append(del)
                 message.Append(err.Description)
             Next
             Return message.ToString()
@@ -389,8 +390,9 @@ Public Class MdePositionRefChAnalyse
     Public ReadOnly Property Fehler(Optional ByVal del As String = vbCrLf) As String
         Get
             Dim message As New System.Text.StringBuilder()
-            ' Descriptions are joined with no separator between them.
+            ' Descriptions are separated by the given delimiter.
             For Each err As ApplicationStateInfoItem In Errors.Errors
+                If message.Length > 0 Then message.Append(del)
                 message.Append(err.Description)
             Next
             Return message.ToString()
@@ -550,7 +552,7 @@ Public Class MdePositionRefChAnalyse
                 Bemerkungen = .Bemerkungen
                 Datum = .Datum
 
-                Errors.CopyTo(.Errors)
+                .Errors.CopyTo(Errors)
             End With
 
         Catch ex As Exception
