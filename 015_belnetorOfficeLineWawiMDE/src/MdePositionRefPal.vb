@@ -539,7 +539,7 @@ Public Class MdePositionRefPal
             Dim err As ApplicationStateInfoItem
             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder
             For Each err In Errors.Warnings
-                sb.Append(err.Description)
+                sb.Append(If(sb.Length > 0, del, String.Empty)).Append(err.Description)
             Next
             Return sb.ToString
         End Get
@@ -550,7 +550,7 @@ Public Class MdePositionRefPal
             Dim err As ApplicationStateInfoItem
             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder
             For Each err In Errors.Errors
-                sb.Append(err.Description)
+                sb.Append(If(sb.Length > 0, del, String.Empty)).Append(err.Description)
             Next
             Return sb.ToString
         End Get
@@ -620,6 +620,7 @@ Public Class MdePositionRefPal
                 .SessionID = Me.sessionId
                 .MdeBelID = Me.MdeBelID
                 .MdeBelPosId = Me.MdeBelPosId
+                .MdeBelPosPalID = Me.MdeBelPosPalID
                 .ReferenzBelPosId = ReferenzBelPosId
                 .ReferenzBelPosStId = ReferenzBelPosStId
 
@@ -798,7 +799,7 @@ Public Class MdePositionRefPal
                 GescanntMitVersandeinheit = .GescanntMitVersandeinheit
                 GescanntMitBelegJahr = .GescanntMitBelegJahr
 
-                Errors.CopyTo(.Errors)
+                .Errors.CopyTo(Errors)
 
                 ' Written to the field directly, so this neither marks dirty nor cascades to
                 ' the packages, unlike the AenderungsNummer setter.
