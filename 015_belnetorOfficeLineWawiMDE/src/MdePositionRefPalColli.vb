@@ -417,7 +417,7 @@ Public Class MdePositionRefPalColli
             Me.ReferenzBelPosId = src.ReferenzBelPosId
             Me.ReferenzBelPosStId = src.ReferenzBelPosStId
             src.Colli.CopyTo(Me.Colli, True)
-            Me.Errors.CopyTo(src.Errors)
+            src.Errors.CopyTo(Me.Errors)
             ' Written to the field directly, so copying the change number does not mark the
             ' record dirty.
             _aenderungsNummer = src.AenderungsNummer
@@ -546,7 +546,7 @@ Public Class MdePosRefPalCollis
             _collis.Remove(item.Colli)
         Catch ex As Exception
         End Try
-        MyBase.Remove(item)
+        Return MyBase.Remove(item)
     End Function
 
     Public ReadOnly Property ToColliCollection As belnetor.OfficeLine.Integration.ColliCollection
@@ -560,6 +560,7 @@ Public Class MdePosRefPalCollis
     ''' it not being Nothing.
     ''' </summary>
     Public Sub New(ByVal parent As MdePositionRefPal)
+        MyBase.New(Nothing, -1)
         If (parent Is Nothing) Then
             Throw New ArgumentNullException("parent")
         End If
