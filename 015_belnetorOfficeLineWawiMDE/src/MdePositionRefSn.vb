@@ -209,9 +209,10 @@ Public Class MdePositionRefSn
         Get
             Dim istrErr As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem
             Dim lErrStr As New System.Text.StringBuilder
-            ' Descriptions are appended back to back. With no warnings the result is an empty
+            ' Descriptions are separated by del. With no warnings the result is an empty
             ' string.
             For Each istrErr In Errors.Warnings
+                If lErrStr.Length > 0 Then lErrStr.Append(del)
                 lErrStr.Append(istrErr.Description)
             Next
             Return lErrStr.ToString
@@ -223,6 +224,7 @@ Public Class MdePositionRefSn
          Dim istrErr As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem
          Dim lErrStr As new System.Text.StringBuilder
          For Each istrErr In Errors.Errors
+            If lErrStr.Length > 0 Then lErrStr.Append(del)
             lErrStr.Append(istrErr.Description)
          Next
          Return lErrStr.ToString
@@ -366,7 +368,7 @@ Public Class MdePositionRefSn
                 ReferenzBelPosStId = .ReferenzBelPosStId
                 Seriennummer = .Seriennummer
 
-                Errors.CopyTo(.Errors)
+                .Errors.CopyTo(Errors)
                 _aenderungsNummer = .AenderungsNummer
             End With
             Return
