@@ -669,6 +669,7 @@ Public Class MdePositionReferenz
             Dim tmp As New StringBuilder
 
             For Each tmpAppStateInfoItem As ApplicationStateInfoItem In Errors.Warnings
+                If tmp.Length > 0 Then tmp.Append(del)
                 tmp.Append(tmpAppStateInfoItem.Description)
             Next
             Return tmp.ToString
@@ -681,6 +682,7 @@ Public Class MdePositionReferenz
             Dim tmp As New StringBuilder
 
             For Each tmpAppStateInfoItem As ApplicationStateInfoItem In Errors.Errors
+                If tmp.Length > 0 Then tmp.Append(del)
                 tmp.Append(tmpAppStateInfoItem.Description)
             Next
             Return tmp.ToString
@@ -1106,7 +1108,7 @@ Public Class MdePositionReferenz
                 Me.Kostenstelle = .Kostenstelle
                 Me.Kostentraeger = .Kostentraeger
                 Me.AenderungsNummer = .AenderungsNummer
-                Me.Errors.CopyTo(.Errors)
+                .Errors.CopyTo(Me.Errors)
             End With
 
             ' A deep copy appends the children of the source. Existing children are not removed,
@@ -1489,7 +1491,7 @@ Public Class MdePositionReferenz
                 ' The message is appended only when it is not already contained, so repeated calls
                 ' do not repeat it.
                 If (Not currentMeldung.Contains(meldung)) Then
-                    currentMeldung = String.Format(currentMeldung & Environment.NewLine & "{0}", meldung)
+                    currentMeldung = currentMeldung & Environment.NewLine & meldung
                 End If
 
                 ppsRueckmeldung.Meldung = currentMeldung
@@ -1534,7 +1536,7 @@ Public Class MdePositionReferenz
                 '++++++++++++++++++++++++++++++++++++++++++++++++++++
                 ' feststellen, was das für ein Beleg ist
                 '++++++++++++++++++++++++++++++++++++++++++++++++++++
-                If (Me.ReferenzTyp = "FA)" AndAlso Me.ReferenzBelPosId > 0) Then
+                If (Me.ReferenzTyp = "FA" AndAlso Me.ReferenzBelPosId > 0) Then
                     ' feststellen ob das eine Fertigungsauftragsposition ist..
                     selectionCriteria = String.Format("(Mandant = {0}) AND (BelPosID = {1})", _man.Id, Me.ReferenzBelPosId)
                     faBelId = ConversionHelper.ToInt32(_man.MainDevice.GenericConnection.Lookup.GetValue("BelID", "ELBELORPpsFaBelegePositionen", selectionCriteria, 0))
@@ -1755,11 +1757,11 @@ Public Class MdePositionReferenz
 
             If (Not objExists Or chargeEintrag Is Nothing) Then
                 chargeEintrag = New LagerEngine.ChargenEintrag
+                chargeEintrag.Charge = ch.Charge
+                lagerPos.ChargenCollection.Add(chargeEintrag)
             End If
 
-            chargeEintrag.Charge = ch.Charge
-            chargeEintrag.Menge = ch.Menge
-            lagerPos.ChargenCollection.Add(chargeEintrag)
+            chargeEintrag.Menge += ch.Menge
         Next
 
         For j = 0 To MdePosRefSeriennummern.Count - 1
