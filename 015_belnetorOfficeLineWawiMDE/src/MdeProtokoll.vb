@@ -22,12 +22,14 @@ Public Class MdeProtokoll
    End Function
 
    ''' <summary>
-   ''' Each call draws the next number and overwrites the item's CollectionKey, e.g. the first item
+   ''' An item without a CollectionKey draws the next number, e.g. the first item
    ''' gets "#1" and the second "#2". Clear does not reset the counter, so keys keep counting.
    ''' </summary>
    Protected Overrides Function GetKeyForItem(item As MdeProtokollItem) As String
-      lastIndex += 1
-      item.CollectionKey = "#" & lastIndex.ToString()
+      If String.IsNullOrEmpty(item.CollectionKey) Then
+         lastIndex += 1
+         item.CollectionKey = "#" & lastIndex.ToString()
+      End If
 
       Return item.CollectionKey
    End Function
@@ -130,14 +132,17 @@ Public Class MdeProtokoll
       Dim bRet As Boolean = True
       ' Stops at the first item whose Save returns False. Earlier items stay saved and later ones
       ' are not written.
-      For i = 0 To Count - 1
-         bRet = bRet And Items(i).Save()
-         If Not bRet Then
-            Exit For
-         End If
-      Next
-      sema?.Dispose()
-      sema = Nothing
+      Try
+         For i = 0 To Count - 1
+            bRet = bRet And Items(i).Save()
+            If Not bRet Then
+               Exit For
+            End If
+         Next
+      Finally
+         sema?.Dispose()
+         sema = Nothing
+      End Try
 
       Return bRet
    End Function
