@@ -237,10 +237,10 @@ Public Class MdeRueckMeldung
 
   Public Property Errors As ApplicationStateInfo
     Set(value As ApplicationStateInfo)
-      _errors = value
       If Not _dirty Then
-        _dirty = ToolsErrors.ErrorsEqual(_errors, value)
+        _dirty = Not ToolsErrors.ErrorsEqual(If(_errors, New ApplicationStateInfo), value)
       End If
+      _errors = value
     End Set
     Get
       If _errors Is Nothing Then
@@ -425,6 +425,7 @@ Public Class MdeRueckMeldung
       Dim items As ApplicationStateInfoItem
       Dim sb As New StringBuilder
       For Each items In Errors.Warnings
+        If sb.Length > 0 Then sb.Append(del)
         sb.Append(items.Description)
       Next
       Return sb.ToString
@@ -436,6 +437,7 @@ Public Class MdeRueckMeldung
       Dim items As ApplicationStateInfoItem
       Dim sb As New StringBuilder
       For Each items In Errors.Errors
+        If sb.Length > 0 Then sb.Append(del)
         sb.Append(items.Description)
       Next
       Return sb.ToString
@@ -541,8 +543,10 @@ Public Class MdeRueckMeldung
       ' The change flag is reset only when Update got through; on an exception it stays as it
       ' was and the error goes to Errors.
       _dirty = False
+      ToolsErrors.DisposeRecordset(rs)
 
     Catch ex As Exception
+      bResult = False
       ToolsErrors.DisposeRecordset(rs)
       LogError(ex, Errors)
 
@@ -755,7 +759,7 @@ Public Class MdeRueckMeldung
       _mdeWarnungen = s.MdeWarnungen
       _aenderungsNummer = s.AenderungsNummer
 
-      s.Errors = Errors
+      Errors = s.Errors
 
       s = Nothing
 
