@@ -50,8 +50,8 @@ Public Class MdeZeitErfassung
 
             ' Empfaenger holds "order/operation". For example, "4711/12" gives order 4711 and
             ' operation 12, while "4711" alone falls back to the first AG position of order 4711.
-            Dim empfaenger As String() = rawEmpfaengerId.Split("/"c)
-            fabID = CONVERT.ToInt32(empfaenger(0))
+            Dim empfaenger As String() = If(String.IsNullOrWhiteSpace(rawEmpfaengerId), New String() {}, rawEmpfaengerId.Split("/"c))
+            If empfaenger.Length > 0 Then fabID = CONVERT.ToInt32(empfaenger(0))
             If fabID = 0 Then
                 'nicht gewartet auf Missing-Object, da Fa-Beleg übergeben wird - daher nicht relevant!
                 Throw New OfficeLineException("Kein Fertigungsauftrag definiert")
@@ -126,6 +126,7 @@ Public Class MdeZeitErfassung
 
             blnOK = False
             MdeBeleg.Errors.AppendError(25020, exception.Message)
+            Errors.AppendError(25020, exception.Message)
 
         Finally
             ' Runs after success and failure alike, so every document gets a log entry and a
