@@ -1313,7 +1313,7 @@ Namespace My.Resources
         '''</summary>
         Public ReadOnly Property MdeBelegConverter_SetzeEmpfaengerVerursacherInfoFremdfertigung_Für_den_Fertigungsauftrag__0__gibt_es_keine_Fremdfertigungsbestellungen_() As String
             Get
-                Return ResourceManager.GetString("MdeBelegConverter_SetzeEmpfaengerVerursacherInfoFremdfertigung_Für_den_Fertigungsaufta" &
+                Return ResourceManager.GetString("MdeBelegConverter_SetzeEmpfaengerVerursacherInfoFremdfertigung_Für_den_Fertigungsauft" &
                          "rag__0__gibt_es_keine_Fremdfertigungsbestellungen_", resourceCulture)
             End Get
         End Property
