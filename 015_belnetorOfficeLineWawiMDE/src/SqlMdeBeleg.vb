@@ -786,9 +786,10 @@ Public Class SqlMdeBeleg
 				referenzPosRefQry.Append(" AND (abaMdeBelegePositionen.SessionID = abaMdeBelege.SessionID) AND (abaMdeBelegePositionen.MdeBelID = abaMdeBelege.MdeBelID)")
 				referenzPosRefQry.Append(" AND (abaMdeBelegePositionen.MdeBelPosID IN (")
 				referenzPosRefQry.Append("  SELECT mbp.SollbelegBelPosId FROM abaMdeBelegePositionen mbp")
-				' The inner match uses Mandant, MachineID and MdeBelID of the given document.
+				' The inner match uses Mandant, MachineID, SessionID and MdeBelID of the given document.
 				referenzPosRefQry.Append("  WHERE mbp.Mandant = @Mandant")
 				referenzPosRefQry.Append("  AND mbp.MachineID = @MachineID")
+				referenzPosRefQry.Append("  AND mbp.SessionID = @SessionID")
 				referenzPosRefQry.Append("  AND mbp.MdeBelID = @MdeBelID")
 				referenzPosRefQry.Append("  ))")
 				referenzPosRefQry.Append(" )")
@@ -813,7 +814,7 @@ Public Class SqlMdeBeleg
 			End If
 
 			Dim selectCmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sqlClause.ToString, True)
-			' Every @name in the text must have a parameter here. MachineID and MdeBelID are
+			' Every @name in the text must have a parameter here. MachineID, SessionID and MdeBelID are
 			' only needed, and only added, when a scanner document is given.
 			selectCmd.AppendInParameter("Mandant", GetType(Short), man.Id)
 			selectCmd.AppendInParameter("ReferenzTyp", GetType(String), referenzTyp)
@@ -821,6 +822,7 @@ Public Class SqlMdeBeleg
 
 			If mdeBeleg IsNot Nothing Then
 				selectCmd.AppendInParameter("MachineID", GetType(String), mdeBeleg.MachineID)
+				selectCmd.AppendInParameter("SessionID", GetType(Integer), mdeBeleg.SessionId)
 				selectCmd.AppendInParameter("MdeBelID", GetType(Integer), mdeBeleg.MdeBelID)
 			End If
 
