@@ -96,7 +96,7 @@ Public Class SqlMdeBelegConverter
         sql.Append(" 			AND eba.USER_abaMdeIstVersandVK = -1")
         sql.Append(" 		) AS AnzPalVersendetEK")
 
-        sql.Append(" 	,(SELECT COUNT(epp.Versandeinheit)")
+        sql.Append(" 	,(SELECT SUM(epp.MengeBasis)")
         sql.Append(" 		FROM abaEKPalettenPos epp  WITH(ReadUncommitted)")
         sql.Append(" 		INNER JOIN abaEKPaletten AS ep  WITH (ReadUncommitted)")
         sql.Append(" 			ON ep.Mandant = epp.Mandant AND ep.Versandeinheit = epp.Versandeinheit AND ep.Belegjahr = epp.Belegjahr")
