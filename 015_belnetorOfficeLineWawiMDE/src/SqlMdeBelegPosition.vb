@@ -418,7 +418,10 @@ Public Class SqlMdeBelegPosition
                                                     ByVal saveMode As MdeEnum.MDE_SAVE_MODE, _
                                                     ByVal aenderungsNummer As Integer) As String
         Dim template As New StringBuilder()
-        Dim whereClause As StringBuilder = getClauseMdeBeleg(man, mdeBeleg, saveMode)
+        Dim whereClause As StringBuilder = getClauseMdeBeleg(man, mdeBeleg, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD)
+        If saveMode = MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_ARCHIVE Then
+            whereClause.AppendFormat(" AND (AenderungsNr={0})", aenderungsNummer)
+        End If
         Dim orderClause As New StringBuilder()
         ' Rows come back ordered by MdeBelPosId, and by MdeBelPosStId within the same
         ' MdeBelPosId.
