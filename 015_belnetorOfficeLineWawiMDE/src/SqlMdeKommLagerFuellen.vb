@@ -444,6 +444,8 @@ Public Class SqlMdeKommLagerFuellen
            ' abaMdeBelegeEigenschaften untouched. Those names are not followed by a dot right
            ' after "abaMdeBelege".
            If Not bMitTabName Then
+               ' References to the outer table inside the subqueries stay qualified in bracket form.
+               sWhere = sWhere.CustomReplace("= [abaMdeBelege].", "= abaMdeBelege.")
                sWhere = sWhere.CustomReplace("", "abaMdeBelegarten.")
                sWhere = sWhere.CustomReplace("", "abaMdeBelege.")
            End If
