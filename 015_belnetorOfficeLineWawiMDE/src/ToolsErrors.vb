@@ -60,9 +60,8 @@ Module ToolsErrors
             Next
             If found Then
                 match1 = error1.Number = error2.Number
-                ' Both items must have Error severity. Warnings therefore never match, so the
-                ' lists compare equal only when they are the same instance.
-                match1 = match1 And error1.Severity = Renlarex.OfficeLine.Shared.ApplicationStateSeverity.Error And error2.Severity = Renlarex.OfficeLine.Shared.ApplicationStateSeverity.Error
+                ' Both items must have the same severity.
+                match1 = match1 And error1.Severity = error2.Severity
                 match1 = match1 And error1.Description = error2.Description
                 match1 = match1 And error1.Source = error2.Source
             Else
