@@ -192,8 +192,8 @@ Public Class PalBestandKorrektur
             _palManager.ExecuteAfterOL()
 
 
-            bOkay = ((Me.AutoVerarbeiten = True) And (Me.Errors.NumberOfWarnings = 0))
-            bOkay = bOkay Or (Me.Errors.NumberOfErrors = 0)
+            bOkay = ((Me.AutoVerarbeiten = True) And (Me.Errors.NumberOfWarnings = 0) And (Me.Errors.NumberOfErrors = 0))
+            bOkay = (bOkay Or Not Me.AutoVerarbeiten) And (Me.Errors.NumberOfErrors = 0)
 
             ' The commit happens only here. When the result is not okay, the queued bookings
             ' are rolled back in Finally.
@@ -205,6 +205,7 @@ Public Class PalBestandKorrektur
 
         Catch ex As Exception
             If bMustRollback Then
+                bMustRollback = False
                 Me.Man.MainDevice.GenericConnection.RollbackTransaction()
             End If
             bOkay = False
