@@ -42,7 +42,7 @@ Public Class PalEtikettierung
 #Region " Public "
 
     Public Overrides Function Initialize(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal belegjahr As Short, ByVal mdeBeleg As MDE.MdeBeleg, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo, ByVal autoVerarbeiten As Boolean) As Boolean
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Initialize = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         ' Settings are read from the setup string of this capture document kind.
         Dim setup As String = ConversionHelper.ToString(man.MainDevice.GenericConnection.Lookup.GetValue("Command", "abaMdeBelegarten", String.Format("Kennzeichen = {0}", SqlStrings.ToSqlString(mdeBeleg.MdeBelegKennzeichen))))
@@ -87,11 +87,11 @@ Public Class PalEtikettierung
 
                         '... Annahmen:
                         '... Artikel immer vor der Handlingseinheit
-                        If artikelPos Is Nothing Then Continue For
+                        If artikelPos Is Nothing OrElse artikelPos.Menge <= 0 Then Continue For
 
                         ' Base units per captured unit, taken before any deduction lowers Menge.
                         ' For example, MengeBasis 24 over Menge 2 gives 12. Menge is above zero
-                        ' here because only such positions become artikelPos.
+                        ' here because of the check above.
                         Dim divisor As Decimal = artikelPos.MengeBasis / artikelPos.Menge
 
                         For Each mdePosRef As MDE.MdePositionReferenz In artikelPos.MdePosReferenzen
@@ -486,6 +486,7 @@ Public Class PalEtikettierung
             zielSerialNummer.Seriennummer = serNrn(i).Seriennummer
             _summeMenge += 1
             ret.Add(zielSerialNummer)
+            serNrn.RemoveAt(i)
             If menge = _summeMenge Then Exit For
 
         Next
