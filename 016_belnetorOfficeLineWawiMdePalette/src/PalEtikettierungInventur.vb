@@ -33,7 +33,7 @@ Public Class PalEtikettierungInventur
   Public Overrides Function Initialize(ByVal man As Mandant, ByVal belegjahr As Int16, ByVal mdeBeleg As MdeBeleg,
     ByVal errors As ApplicationStateInfo, ByVal autoVerarbeiten As Boolean) As Boolean
 
-    MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+    Return MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
   End Function
 
 #End Region
@@ -71,7 +71,7 @@ Public Class PalEtikettierungInventur
         End If
 
         'Faktor zwischen Basismenge und Menge berechnen
-        Dim faktor = mdePos.MengeBasis / mdePos.Menge
+        Dim faktor = If(mdePos.Menge = 0, 0D, mdePos.MengeBasis / mdePos.Menge)
 
         For Each mdePopRef As MdePositionReferenz In mdePos.MdePosReferenzen
           mdePos.Ladungstraeger = mdePos.Ladungstraeger
