@@ -25,13 +25,14 @@ Public Class PalFreigabe : Inherits MdeBuildBaseCore
 
     Public Overrides Function Initialize(ByVal Man As Renlarex.OfficeLine.Engine.Mandant, ByVal belegjahr As Short, ByVal MdeBeleg As MdeBeleg, ByVal Errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo, ByVal autoVerarbeiten As Boolean) As Boolean
         ' Uses the document's Belegjahr, not the belegjahr parameter.
-        MyBase.Initialize(Man, MdeBeleg.Belegjahr, MdeBeleg, Errors, autoVerarbeiten)
+        Dim result As Boolean = MyBase.Initialize(Man, MdeBeleg.Belegjahr, MdeBeleg, Errors, autoVerarbeiten)
 
         ' Reads the Command column of the abaMdeBelegarten row whose Kennzeichen matches the
         ' document type. ToSqlString quotes the value.
         Dim commando As String = tools.ConversionHelper.ToString(Man.MainDevice.GenericConnection.Lookup.GetValue("Command", "abaMdeBelegarten", $"Kennzeichen = {tools.SqlStrings.ToSqlString(MdeBeleg.MdeBelegKennzeichen)}"))
         _freigabestatus = tools.ConversionHelper.ToInt16(tools.Expression.GetParameter(commando, "FreigabeStatus"))
         _chargenStatusAendern = tools.ConversionHelper.ToBoolean(tools.Expression.GetParameter(commando, "ChargenStatusAendern"))
+        Return result
     End Function
 
     Public Overrides Sub Execute()
@@ -91,7 +92,10 @@ Public Class PalFreigabe : Inherits MdeBuildBaseCore
                 OnMeterUpdate(taskMeterUpdateEventArgs)
                 ' Exit Sub still runs the Finally block. With exitFunc still False, the
                 ' document is marked as failed.
-                If taskMeterUpdateEventArgs.Cancel Then Exit Sub
+                If taskMeterUpdateEventArgs.Cancel Then
+                    If transactionStarted Then Man.MainDevice.GenericConnection.RollbackTransaction()
+                    Exit Sub
+                End If
 
             Next
 
