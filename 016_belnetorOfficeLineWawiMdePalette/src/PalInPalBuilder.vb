@@ -32,8 +32,7 @@ Public Class PalInPalBuilder
   End Sub
 
   Public Overrides Function Initialize(ByVal man As Mandant, belegjahr As Short, belegMde As MdeBeleg, ByVal errors As ApplicationStateInfo, autoVerarbeitung As Boolean) As Boolean
-    MyBase.Initialize(man, belegjahr, belegMde, errors, autoVerarbeitung)
-    Dim result As Boolean
+    Dim result As Boolean = MyBase.Initialize(man, belegjahr, belegMde, errors, autoVerarbeitung)
 
     Dim belegart = Renlarex.Core.Tools.ConversionHelper.ToString(CType(man.MainDevice, GenericDevice).GenericConnection.Lookup.GetValue("Command", "abaMdeBelegarten", $"Kennzeichen = {Renlarex.Core.Tools.SqlStrings.ToSqlString(belegMde.MdeBelegKennzeichen)}"))
     verarbeitenMode = MdeBelegarten.MdeBelegartPalInPalWirkung(man, belegMde.MdeBelegKennzeichen)
@@ -87,7 +86,7 @@ Public Class PalInPalBuilder
       ' Labels are prepared only when the pallet manager reported no errors. Its errors are
       ' passed on to the document.
       If PalettenManager.Errors.Count > 0 Then
-        PalettenManager.Errors.CopyTo(MdeBeleg.Errors)
+        PalettenManager.Errors.CopyTo(Errors)
       Else
         PrintPalettenPrepare()
       End If
@@ -96,9 +95,9 @@ Public Class PalInPalBuilder
         Errors.CopyTo(MdeBeleg.Errors)
       End If
 
-      ' Either condition is enough: no errors at all, or automatic processing with no warnings.
+      ' Success needs no errors and, in automatic processing, no warnings.
       ' For example, AutoVerarbeiten False with 0 errors and 2 warnings still commits.
-      success = (AutoVerarbeiten And Errors.NumberOfWarnings = 0) Or Errors.NumberOfErrors = 0
+      success = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
 
       If success Then
         CType(Man.MainDevice, GenericDevice).GenericConnection.CommitTransaction()
@@ -166,7 +165,7 @@ Public Class PalInPalBuilder
 
           Dim vaterPal As IPalette = CType(getVaterPalette(rp), IPalette)
           ' A father without a storage location takes the one of the first collected pallet.
-          If Not vaterPal.LagerplatzID > 0 Then
+          If Not vaterPal.LagerplatzID > 0 AndAlso palCol.Count > 0 Then
             vaterPal.LagerplatzID = palCol(0).LagerplatzID
           End If
 
