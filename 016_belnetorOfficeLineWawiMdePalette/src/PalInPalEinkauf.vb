@@ -38,9 +38,8 @@ Public Class PalInPalEinkauf
 	End Property
 
 	Public Overloads Overrides Function Initialize(ByVal man As Mandant, ByVal belegjahr As Short, ByVal mdeBeleg As MdeBeleg, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo, ByVal autoVerarbeiten As Boolean) As Boolean
-		MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+		Dim Result As Boolean = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
-		Dim Result As Boolean
 		'Die Ziel-Beleg-Art (in der Regel MDE-Beleg für Wareneingang) ermitteln
 		Dim strMDEBelegZielArbeit As String = ConversionHelper.ToString(man.MainDevice.GenericConnection.Lookup.GetValue("Command", "abaMdeBelegarten", String.Format("Kennzeichen = {0}", SqlStrings.ToSqlString(mdeBeleg.MdeBelegKennzeichen))))
 		' All blanks are removed, so a parameter value of "A B" becomes "AB".
@@ -83,7 +82,7 @@ Public Class PalInPalEinkauf
 			If Errors.Count > 0 Then
 				Errors.CopyTo(MdeBeleg.Errors)
 			End If
-			Result = AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0
+			Result = Errors.NumberOfErrors = 0 AndAlso (Not AutoVerarbeiten OrElse Errors.NumberOfWarnings = 0)
 
 			'MDE-Beleg anlegen
 			If Result Then
@@ -174,7 +173,14 @@ Public Class PalInPalEinkauf
 					Else
 						'Die neue Palette finden...
 						Dim neuepalette = CType(PalettenManager.GetPaletteStamm(pos.MdePosReferenzen(0).MdePosRefPaletten(0).Versandeinheit, pos.MdePosReferenzen(0).MdePosRefPaletten(0).Belegjahr), RVB.Paletten.Palette)
+						If neuepalette Is Nothing Then
+							Errors.AppendError(25020, String.Format("Palette {0} nicht gefunden", pos.MdePosReferenzen(0).MdePosRefPaletten(0).Versandeinheit))
+							_anzahlBuchungenFehlerhaft += 1
+						Else
 						'wir müssen den Lagerplatz benutzen, auf dem die neue Palette aktuell steht          
+						If setLagerplatzID Then
+							_lagerplatzID = pos.LagerplatzID
+						End If
 						For ix = neuepalette.ChildPaletten.Count - 1 To 0 Step -1
 							Dim kindpal = CType(neuepalette.ChildPaletten(ix), RVB.Paletten.Palette)
 							PalettenManager.PreparePaletteUmbuchung(kindpal, _lagerplatzID, "IU", "")
@@ -183,12 +189,10 @@ Public Class PalInPalEinkauf
 							End If
 
 						Next
-						If setLagerplatzID Then
-							_lagerplatzID = pos.LagerplatzID
-						End If
 						neuepalette.LagerplatzID = _lagerplatzID
 						executeFortsetzen(neuepalette, neuepaletten)
 						_anzahlbuchungenOK += 1
+						End If
 					End If
 					neuepaletten = New PalettenCollectionBase(Man, Nothing, Errors)
 					hatOnline = MdeBelegarten.MdeBelegartOnlineKommissionierungModus(Man, MdeBeleg.MdeBelegKennzeichen) = OnlineKommissionierungModus.Ja
