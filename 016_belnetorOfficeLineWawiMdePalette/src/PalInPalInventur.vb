@@ -43,7 +43,7 @@ Public Class PalInPalInventur
     End Property
 
     Public Overloads Overrides Function Initialize(man As Mandant, belegjahr As Short, mdeBeleg As belnetor.OfficeLine.Wawi.MDE.MdeBeleg, errors As ApplicationStateInfo, autoVerarbeiten As Boolean) As Boolean
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Dim baseResult As Boolean = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         Dim mdeBelegArt As String
         Dim mdeBelegArt1 As String
@@ -55,7 +55,7 @@ Public Class PalInPalInventur
 
         mdeBelegArt1 = ConversionHelper.ToString(Expression.GetParameter(mdeBelegArt, "MdeBelegart"))
         _zielMdeBelegKennzeichen = mdeBelegArt1.Replace(" ", "")
-        Return Nothing
+        Return baseResult
     End Function
 
     Public Overrides Sub Execute()
@@ -73,10 +73,10 @@ Public Class PalInPalInventur
 
             executePalInPal()
 
-            ' And binds tighter than Or, so this is (AutoVerarbeiten And no warnings) Or no
-            ' errors. For example, with AutoVerarbeiten False, one warning and no errors,
+            ' Errors always fail the run; warnings fail it only when AutoVerarbeiten is set.
+            ' For example, with AutoVerarbeiten False, one warning and no errors,
             ' success is True.
-            success = AutoVerarbeiten And MdeBeleg.Errors.NumberOfWarnings = 0 Or MdeBeleg.Errors.NumberOfErrors = 0
+            success = (Not AutoVerarbeiten Or MdeBeleg.Errors.NumberOfWarnings = 0) And MdeBeleg.Errors.NumberOfErrors = 0
 
             ' Leaving here happens before any transaction is open, so Finally has nothing to
             ' roll back and only logs the failure.
@@ -89,7 +89,7 @@ Public Class PalInPalInventur
 
             PalettenManager.ExecuteBeforeOL()
             PalettenManager.ExecuteAfterOL()
-            success = AutoVerarbeiten And MdeBeleg.Errors.NumberOfWarnings = 0 Or MdeBeleg.Errors.NumberOfErrors = 0
+            success = (Not AutoVerarbeiten Or MdeBeleg.Errors.NumberOfWarnings = 0) And MdeBeleg.Errors.NumberOfErrors = 0
 
 
             If success Then
