@@ -38,7 +38,7 @@ Public Class PalInPalOnlineKomm
         ' Cleared first because the Finally block of Execute copies Errors into this
         ' collection; errors from an earlier run would otherwise be logged and counted again.
         mdeBeleg.Errors.Clear()
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Dim result As Boolean = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         ' Aktuell gewählten Beleg als vorbereiteten Beleg übernehmen
         Me.MdeBeleg = MyBase.MdeBelegHelper.VorbereiteterMdeBeleg
@@ -46,6 +46,7 @@ Public Class PalInPalOnlineKomm
         ' Paletten bereitstellen
         MyBase.MdeBelegHelper.InitializePaletten()
 
+        Return result
     End Function
 
 
@@ -142,7 +143,10 @@ Public Class PalInPalOnlineKomm
         Catch ex As Exception
             ' Rolls back only while a transaction is still open. After commit or rollback the
             ' flag is False.
-            If transactionStarted Then Man.MainDevice.GenericConnection.RollbackTransaction()
+            If transactionStarted Then
+                Man.MainDevice.GenericConnection.RollbackTransaction()
+                _anzahlbuchungenOk = 0
+            End If
             exitFunc = True
             ' The message joins Errors, so the Finally block copies it to the document and
             ' into the log summary.
