@@ -36,7 +36,7 @@ Public Class PalInPalVerkauf
                                                                                 "Kennzeichen = " & SqlStrings.ToSqlString(mdeBeleg.MdeBelegKennzeichen)))
     ' Spaces are removed so the target type matches the stored code, e.g. "VK 2" becomes "VK2".
     _zielMdeBelegKennzeichen = ConversionHelper.ToString(Expression.GetParameter(mdeBelegParams, "MdeBelegart")).Replace(" ", "")
-
+    Return True
 
   End Function
 
@@ -186,7 +186,10 @@ Public Class PalInPalVerkauf
             ' the buffered pallets.
             vaterpal = CType(PalettenManager.GetPaletteStamm(DirectCast(mPos, MdeBelegPosition).MdePosReferenzen.Item(0).MdePosRefPaletten.Item(0).Versandeinheit, DirectCast(mPos, MdeBelegPosition).MdePosReferenzen.Item(0).MdePosRefPaletten.Item(0).Belegjahr), Palette)
             'Untergeordnete Paletten behandeln
-
+            If vaterpal Is Nothing Then
+              Errors.AppendError(25020, "Palette " & ConversionHelper.ToString(DirectCast(mPos, MdeBelegPosition).MdePosReferenzen.Item(0).MdePosRefPaletten.Item(0).Versandeinheit) & " nicht gefunden.")
+              _anzahlBuchungenFehlerhaft += 1
+            Else
             For i As Integer = vaterpal.ChildPaletten.Count - 1 To 0 Step -1
               Dim childPal As Palette = vaterpal.ChildPaletten.Item(i)
               PalettenManager.PreparePaletteUmbuchung(childPal, _lagerplatzID, "IU", "")
@@ -200,6 +203,7 @@ Public Class PalInPalVerkauf
             vaterpal.LagerplatzID = _lagerplatzID
             executeFortsetzen(vaterpal, fortsetzenPal)
             _anzahlbuchungenOK += 1
+            End If
           End If
 
           ' Each end position closes a group, so the buffer and the buffering flag start fresh for
