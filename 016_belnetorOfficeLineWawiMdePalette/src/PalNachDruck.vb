@@ -30,7 +30,7 @@ Public Class PalNachDruck
 
     Try
       ' One meter step per position, plus the closing steps below.
-      OnMeterInit(New TaskMeterInitEventArgs("Beleg verarbeiten...", MdeBeleg.MdePositionenAll.Count + 3))
+      OnMeterInit(New TaskMeterInitEventArgs("Beleg verarbeiten...", MdeBeleg.MdePositionenAll.Count + 2))
 
 
       For i As Integer = 0 To MyBase.MdeBeleg.MdePositionenAll.Count - 1
@@ -57,7 +57,7 @@ Public Class PalNachDruck
       End If
 
       ' Same success rule as the builder. Labels are prepared only on success.
-      success = (AutoVerarbeiten And Errors.NumberOfWarnings = 0) Or Errors.NumberOfErrors = 0
+      success = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
 
       If success = True Then
         PrintPalettenPrepare()
