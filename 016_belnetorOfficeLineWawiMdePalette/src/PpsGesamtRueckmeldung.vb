@@ -15,9 +15,10 @@ Public Class PpsGesamtRueckmeldung
     Private _istKorrekturBuchung As Boolean
 
     Private _reuckmeldungen2Delete As List(Of Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung)
+    Private _batchIds2Delete As HashSet(Of Integer)
 
     Public Overrides Function Initialize(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal belegjahr As Short, ByVal mdeBeleg As belnetor.OfficeLine.Wawi.MDE.MdeBeleg, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo, ByVal autoVerarbeiten As Boolean) As Boolean
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Dim result = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         '03.06.2016 D680-12432 Einstelungen aus Belegarten verarbeiten
         Dim cmd = Renlarex.Core.Tools.ConversionHelper.ToString(man.MainDevice.GenericConnection.Lookup.GetValue("Command", "abaMdeBelegarten", String.Format("Kennzeichen = {0}", Renlarex.Core.Tools.SqlStrings.ToSqlString(mdeBeleg.MdeBelegKennzeichen))))
@@ -27,6 +28,8 @@ Public Class PpsGesamtRueckmeldung
         _createCharge = Renlarex.Core.Tools.ConversionHelper.ToBoolean(Renlarex.Core.Tools.Expression.GetParameter(cmd, "CreateCharge"))
 
         _reuckmeldungen2Delete = New List(Of Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung)()
+        _batchIds2Delete = New HashSet(Of Integer)()
+        Return result
     End Function
 
 
@@ -66,7 +69,7 @@ Public Class PpsGesamtRueckmeldung
                             ' reverse. A result of 0 means there is nothing to reverse.
                             Dim batchId = GetLastBatchId(Man, faBelId, CLng(mdePosRefPal.Versandeinheit), mdePosRefPal.Belegjahr)
 
-                            If batchId > 0 Then
+                            If batchId > 0 AndAlso _batchIds2Delete.Add(batchId) Then
                                 _reuckmeldungen2Delete.AddRange(belnetor.Sage100.Integration.Pps.RueckmeldungProvider.GetRueckmeldungenByBatchId(Man, {batchId}))
                             End If
                         End If
