@@ -30,7 +30,7 @@ Public Class PpsRueckmeldung
         ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo,
         ByVal autoVerarbeiten As Boolean) As Boolean
 
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Dim result As Boolean = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         _rueckmeldungen = New List(Of Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung)
 
@@ -51,6 +51,7 @@ Public Class PpsRueckmeldung
             _fabeleg = man.MainDevice.Entities.PpsFaBelege.GetItem(mdeBeleg.FaBelID, man.Id)
         End If
 
+        Return result
     End Function
 
 #End Region
@@ -195,6 +196,9 @@ Public Class PpsRueckmeldung
                                 ' withdrawal is still appended to _rueckmeldungen, after all
                                 ' receipts from Execute, and is saved with them.
                                 Dim rueckmeldung = CreateRueckmeldung(mdePosRef, zielpalpos.ToLagerPosition(), 2, False)
+                                If rueckmeldung Is Nothing Then
+                                    Return False
+                                End If
                                 ' AddPalette reads LagerWirkung, so it is switched only for
                                 ' the withdrawal. It must be restored before the receipt's
                                 ' AddPalette below.
