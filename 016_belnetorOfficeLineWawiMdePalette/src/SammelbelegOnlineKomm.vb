@@ -37,9 +37,7 @@ Public Class SammelbelegOnlineKomm
 
 	Public Overrides Function Initialize(man As Mandant, belegjahr As Int16, mdeBeleg As MdeBeleg, errors As ApplicationStateInfo, autoVerarbeiten As Boolean) As Boolean
 
-		MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
-
-		Dim result As Boolean = False
+		Dim result As Boolean = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
 		' Reads the Command column of the document type for this document's Kennzeichen. The value
 		' is quoted through SqlStrings.ToSqlString.
@@ -112,7 +110,11 @@ Public Class SammelbelegOnlineKomm
 			hasErrors = Not (AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0)
 			' Return inside Try still runs the Finally block, so the log and status are written
 			' with hasErrors True.
-			If hasErrors Then Return
+			If hasErrors Then
+				CType(Man.MainDevice, GenericDevice).GenericConnection.RollbackTransaction()
+				transactionStarted = False
+				Return
+			End If
 
 			' Neue MDE Belege für einen Zielbeleg inizialisieren und Position hinzufügen
 			initNewMdeBelege()
