@@ -229,7 +229,7 @@ Public Class GARRITIXSonder
         End If
 
         ' Both sides are uppercased, so the method names match regardless of case.
-        Select Case garritixContextCharge.Method.ToUpper()
+        Select Case If(garritixContextCharge.Method, String.Empty).ToUpper()
             Case "Chargennummer (Linie, Jahr, lfd. Tag, Uhrzeit)".ToUpper()
                 SonderFunctions.gCreateChargennummerLJTU(garritixContextCharge)
             Case "Chargennummer (L + jul. Tag + Jahr + AP)".ToUpper()
@@ -255,7 +255,7 @@ Public Class GARRITIXSonder
             ' Any other method text is used directly as the placeholder pattern for the batch
             ' number.
             Case Else
-                SonderFunctions.gCreateChargennummerPlatzhalter(garritixContextCharge, garritixContextCharge.Method.ToString())
+                SonderFunctions.gCreateChargennummerPlatzhalter(garritixContextCharge, If(garritixContextCharge.Method, String.Empty))
         End Select
 
     End Sub
