@@ -745,9 +745,8 @@ Public Class SonderFunctions
                 ' The offset 6 is the length of "{lfdNr".
                 lStartPos = strChargennummer.IndexOf("{lfdNr") + 6
                 lEndPos = strChargennummer.IndexOf("}", lStartPos)
-                ' The width between "{lfdNr" and the next "}" must be plain digits with no leading
-                ' zero or sign. CInt throws on anything else, and only the rebuilt token "{lfdNr"
-                ' & N & "}" is replaced.
+                ' The width between "{lfdNr" and the next "}" must be a number that CInt accepts.
+                ' CInt throws on anything else, and the token is replaced exactly as written.
                 lLengthToChange = CInt(strChargennummer.Substring(lStartPos, lEndPos - lStartPos))
                 ' Right keeps the last N digits of the counter, and padding fills the rest with
                 ' zeros. For example, 12345 with {lfdNr3} gives "345", and 7 with {lfdNr4} gives
@@ -757,7 +756,7 @@ Public Class SonderFunctions
                 Do Until Len(strTemp) >= lLengthToChange
                     strTemp = "0" & strTemp
                 Loop
-                strChargennummer = strChargennummer.Replace("{lfdNr" & lLengthToChange.ToString & "}", strTemp)
+                strChargennummer = strChargennummer.Replace("{lfdNr" & strChargennummer.Substring(lStartPos, lEndPos - lStartPos) & "}", strTemp)
             Loop
 
             If strChargennummer.Contains("{MonLfdNr") Then
@@ -915,14 +914,15 @@ Public Class SonderFunctions
 
         Catch ex As Exception
             Tools.LogError(ex, context.Errors)
+            strChargennummer = String.Empty
         Finally
             If Not sempahore Is Nothing Then
                 sempahore.Dispose()
                 sempahore = Nothing
             End If
 
-            ' A counter overflow or a formula error leaves a non-empty number, but Cancel is
-            ' already set for an overflow. Only an empty number is reported here.
+            ' Any error, including a counter overflow or a formula error, leaves an empty number.
+            ' Only an empty number is reported here.
             If String.IsNullOrEmpty(strChargennummer) Then
                 context.Cancel = True
                 context.Errors.AppendError(Err_CraeteCharge,
@@ -960,6 +960,7 @@ Public Class SonderFunctions
             For Each paletteMenge In palette.Positionen
                 If paletteMenge.MengeBasis > 0 Then
                     paletteCountArt += 1
+                    paletteFirstpos = paletteMenge
                 End If
             Next
 
@@ -970,7 +971,7 @@ Public Class SonderFunctions
                 Case Is > 1
                     Exit Sub
                 Case Else
-                    paletteFirstpos = palette.Positionen(0)
+                    ' paletteFirstpos holds the single position with a positive quantity.
             End Select
 
             If paletteFirstpos Is Nothing Then
@@ -1306,6 +1307,7 @@ Public Class SonderFunctions
             man.ParameterBag.ShortValues("CalculateMhd") = 0
             Return verfallsdatum
         Catch ex As Exception
+            man.ParameterBag.ShortValues("CalculateMhd") = 0
             Throw
         End Try
 
