@@ -257,6 +257,7 @@ Public Class BasicFunctions
             Else
                 message = ex.Message
             End If
+            System.Diagnostics.Trace.TraceError("BasicFunctions::PalettenID2Versandeinheit: {0}", message)
 
             ' Every failure gives an empty string instead of an exception, so callers have to
             ' test for it.
