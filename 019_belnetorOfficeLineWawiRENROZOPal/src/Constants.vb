@@ -220,7 +220,7 @@ Public Class Constants
     Public Const palErrChargeNichtVorhanden As Short = 5025
     Public Const palErrPruefzifferNotValid As Short = 5028
     Public Const palErrArtikelnummerNotValid As Short = 5029
-    Public Const palErrStIDNotValid As Short = 5031
+    Public Const palErrStIDNotValid As Short = 5030
     Public Const palErrChargenNotValid As Short = 5031
 
     Public Const palErrMengeNotValid As Short = 5032
