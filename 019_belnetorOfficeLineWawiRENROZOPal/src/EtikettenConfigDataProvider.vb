@@ -567,6 +567,8 @@ Partial Public Class EtikettenConfigDataProvider
             Return result
         Catch ex As Exception
             Throw
+        Finally
+            Tools.DisposeRecordset(rs)
         End Try
     End Function
     ''' <summary>
