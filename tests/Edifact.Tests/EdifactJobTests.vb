@@ -63,6 +63,22 @@ Public Class EdifactJobTests
         End Using
     End Sub
 
+    ' EDI-06: a layout field FixterminWoche of the header gets the delivery week (year * 100 + DIN week), not the date.
+    <Fact>
+    Public Sub AusgabeSatz_PR_FixterminWocheWritesWeek()
+        Using man = Open()
+            Using cmd = man.MainDevice.RealConnection.CreateCommand()
+                cmd.CommandText = "UPDATE ELBELORVKBelege SET Liefertermin = '2026-12-15' WHERE Mandant = 1 AND BelID = 4711;" &
+                    "INSERT INTO EDI2PRSA (sa, Version, FeldID, Feldname, Von, Laenge, ELBELORTabelle, khkfeldname, Konvertierung, Konstante, Typ) VALUES" &
+                    " ('PR101', 1, 1, 'Satzart', 1, 5, NULL, NULL, 999, 'PR101', 'AN'), ('PR101', 1, 2, 'Woche', 6, 6, 'KHKVKBelege', 'FixterminWoche', 0, NULL, 'N')"
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim beleg As New Beleg(man, Erfassungsart.Verkauf)
+            Assert.True(beleg.Load(4711))
+            Assert.Equal("PR101202651", Opened(man).AusgabeSatzEDI2(beleg, 1, "PR101", 11, "PR"))
+        End Using
+    End Sub
+
     ' EDI-09: an incoming order becomes a new document of the company the tools hold; the EDI user fields collected
     ' from its records (only USER_ names, each once) go to the document's user fields of their class (VKBeleg);
     ' here the new document is filled from 4711 so that it has the sales user fields.
