@@ -134,6 +134,23 @@ Public Class IntegrationJobTests
         End Using
     End Sub
 
+    ' Pallet positions compare their collis (019 PalettePosition.Equals): a copy equals its source, a colli with another
+    ' quantity does not.
+    <Fact>
+    Public Sub ColliCollection_EqualsComparesTheCollis()
+        Dim quelle As New ColliCollection
+        Dim colli = quelle.AddColli(7)
+        colli.GRAI = "G-7"
+        colli.Menge = 5
+        Dim kopie As New ColliCollection
+        Dim kopieColli As New Colli
+        colli.CopyTo(kopieColli, True)
+        kopie.Add(kopieColli)
+        Assert.True(quelle.Equals(kopie))
+        kopieColli.Menge = 6
+        Assert.False(quelle.Equals(kopie))
+    End Sub
+
     ' VBB-04: finishing order 500 (3 pieces) first reports its sub-order 501 (2 kg B-200 per piece = 6 kg onto HL-02);
     ' the variant follows the lot size; a locked order refuses a second session; creating an order stops at the ERP's
     ' PPS licence (PPSAvailable).
