@@ -99,4 +99,14 @@ Public Class MdeBasicFunctionsTests
         IO.File.Delete(file)
     End Sub
 
+    <Fact>
+    Public Sub Follow_up_release_types_include_the_follow_ups_of_the_follow_ups()
+        Dim file = NewFile()
+        Using man = Open(file)
+            Dim folge = New MdeBelegArtHelper().GetFolgeFreigabeMdeBelegarten(man, "FGA")
+            Assert.Equal({"FGAB", "FGC"}, folge.Keys.OrderBy(Function(k) k).ToArray())
+        End Using
+        IO.File.Delete(file)
+    End Sub
+
 End Class
