@@ -50,6 +50,17 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORVKBelege WHERE Belegkennzeichen = 'VVL'"))
     End Sub
 
+    ''' <summary>VMDE-03: in automatic processing a delivery note refused by the MDE VK licence leaves its MDE document unprocessed.</summary>
+    <Fact>
+    Public Sub MdeBuildAbfBelege_LeavesARefusedDocumentUnprocessedInAutomaticProcessing()
+        Dim man = Open()
+        Dim engine = MdeBuildEngineFactory.CreateBuildEngine(man, 2026S, Load(man, 2612190003L), New ApplicationStateInfo(), True)
+        engine.Prepare()
+        engine.Execute()
+        Assert.Contains("keine Lizenz", engine.Errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190003"))
+    End Sub
+
     ''' <summary>VMDE-03: the order 5501 the MDE document refers to becomes a delivery note.</summary>
     <Fact>
     Public Sub MdeBuildAbfBelegTransform_TurnsTheReferencedOrderIntoADeliveryNote()
