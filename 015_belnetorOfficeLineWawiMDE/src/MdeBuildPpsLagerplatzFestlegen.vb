@@ -460,11 +460,11 @@ Public Class MdeBuildPpsLagerplatzFestlegen
                                 faLagerItems = filterLagerItems(_faLagerPosCollection, faBelID, faBelPosID, True)
                                 Select Case True
                                     ' No live item exists yet for this order position.
-                                    ' getMaxPlatzIndex over an empty collection returns 0, so the
-                                    ' new item gets PlatzIndex 1.
+                                    ' The next index also counts items marked for deletion, so
+                                    ' without any item the new one gets PlatzIndex 1.
                                     Case faLagerItems.Count = 0
                                         ' Es gibt (noch) nichts zu dieser FA-Positionsmenge zu tun
-                                        faLagerItem = _faLagerPosCollection.Add(faBelID, faBelPosID, getMaxPlatzIndex(faLagerItems, faBelID, faBelPosID) + 1, lagerplatzID, False)
+                                        faLagerItem = _faLagerPosCollection.Add(faBelID, faBelPosID, getMaxPlatzIndex(_faLagerPosCollection, faBelID, faBelPosID) + 1, lagerplatzID, False)
                                         ' new item gets dirty
                                         faLagerItem.Dirty = True
                                         faLagerItem.IstNeu = True
