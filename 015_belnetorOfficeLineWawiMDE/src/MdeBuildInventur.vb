@@ -1414,7 +1414,10 @@ Public Class MdeBuildInventur
             Dim garritixExecute As New GarritixContextMdeBuildEngine(Me, Errors)
             ' A GARRITIX hook can cancel before anything is changed.
             Man.ExecuteGARRITIX(MdeGarritixHelper.GetDefinitionListname(MdeGarritixHelper.MdeGarritixListId.belnetorMdeBuildEngineBeforeExecute), garritixExecute)
-            If garritixExecute.Cancel Then Return
+            If garritixExecute.Cancel Then
+                If Errors.NumberOfErrors = 0 Then Errors.AppendError(25020, "Verarbeitung durch GARRITIX abgebrochen.")
+                Return
+            End If
 
             OnMeterInit(New TaskMeterInitEventArgs(My.Resources.MDEBelegWirdImportiert, MdeBeleg.MdePositionenAll.Count))
             PreparePermanent()
