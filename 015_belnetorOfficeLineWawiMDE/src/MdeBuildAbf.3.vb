@@ -189,7 +189,7 @@ Partial Public Class MdeBuildAbf
                     ' Err.Raise throws, so this failure ends in the Catch below, is logged,
                     ' and Nothing is returned.
                     If Not pos.Initialize(Positionstyp.Artikel) Then
-                        Err.Raise(5200, "MdeBuildAbf::GetAbfBelegPosition", StringHelper.ReplaceString(CStr(200), String.Empty, String.Format("{0}.Initialize", TypeName(pos))), Nothing, Nothing)
+                        Err.Raise(5200, "MdeBuildAbf::GetAbfBelegPosition", StringHelper.ReplaceString(MdeConst.LoadResString(200), String.Format("{0}.Initialize", TypeName(pos))), Nothing, Nothing)
                         Return Nothing
                     End If
 
