@@ -850,7 +850,7 @@ Public Class MdeBuildVersandVk
 			If Not foundInVsBel Then
 				posVs = New BelegPosition(Beleg)
 				If (posVs.Initialize(Positionstyp.Text)) = False Then
-					Err.Raise(5200, "MdeBuildVersandVk::GetVersandBelegPosition", StringHelper.ReplaceString(200, String.Empty, TypeName(posVs) & ".Initialize"))
+					Err.Raise(5200, "MdeBuildVersandVk::GetVersandBelegPosition", StringHelper.ReplaceString(MdeConst.LoadResString(200), TypeName(posVs) & ".Initialize"))
 					Return Nothing
 				End If
 
