@@ -61,6 +61,16 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190003"))
     End Sub
 
+    ''' <summary>VMDE-03: the delivery note built from order 5501, which has no delivery date, takes the capture date.</summary>
+    <Fact>
+    Public Sub MdeBuildAbfBelege_TakesTheCaptureDateWhenTheOrderHasNoDeliveryDate()
+        Dim man = Open()
+        Scalar(man, "UPDATE ELBELORVKBelege SET Liefertermin = NULL WHERE BelID = 501")
+        Scalar(man, "UPDATE abaMdeBelege SET ReferenzBelID = 501 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190003")
+        Dim engine = DirectCast(Release(man, 2612190003L), MdeBuildAbfBelege)
+        Assert.Equal(New Date(2026, 12, 19), engine.Beleg.Liefertermin)
+    End Sub
+
     ''' <summary>VMDE-03: the order 5501 the MDE document refers to becomes a delivery note.</summary>
     <Fact>
     Public Sub MdeBuildAbfBelegTransform_TurnsTheReferencedOrderIntoADeliveryNote()
