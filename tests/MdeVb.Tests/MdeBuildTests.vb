@@ -202,6 +202,19 @@ Public Class MdeBuildTests
         Assert.Equal(94D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE Artikelnummer = 'M-200' AND PlatzID = 1")))
     End Sub
 
+    ''' <summary>VMDE-08: the ended FA 1001 is reopened for a correction of pallet 1901 that finds 14 instead of 10; no
+    ''' feedback covers the 4 more, nothing is booked and the order is ended again.</summary>
+    <Fact>
+    Public Sub MdeBuildPpsKorrektur_EndsTheReopenedOrderAgainWhenTheCorrectionFails()
+        Dim man = Open()
+        Scalar(man, "UPDATE ELBELORPpsFaBelege SET IstBeendet = -1 WHERE BelID = 1001")
+        Scalar(man, "UPDATE abaMdeBelegePositionenReferenzPal SET Menge = 14, MengeBasis = 14 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190020")
+        Dim engine = Release(man, 2612190020L)
+        Assert.Contains("Nicht genug Rueckmeldungen gefunden", engine.Errors.GetDescriptionSummary())
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
+        Assert.Equal(-1L, Count(man, "SELECT IstBeendet FROM ELBELORPpsFaBelege WHERE BelID = 1001"))
+    End Sub
+
     ''' <summary>VMDE-08: place 1 becomes the withdrawal place of material position 2001 of FA 1001.</summary>
     <Fact>
     Public Sub MdeBuildPpsLagerplatzFestlegen_SetsTheWithdrawalPlaceOfTheMaterialPosition()
