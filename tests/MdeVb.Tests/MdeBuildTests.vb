@@ -244,6 +244,28 @@ Public Class MdeBuildTests
         Assert.Equal(2002L, Count(man, "SELECT ReferenzBelPosID FROM abaMdeRueckMeldungen WHERE ReferenzBelID = 1001 AND IstEnde = 0"))
     End Sub
 
+    ''' <summary>VMDE-09: with no recipient text the document's production order and its first operation are used.</summary>
+    <Fact>
+    Public Sub MdeZeitErfassung_UsesTheOrderOfTheDocumentWhenTheRecipientIsEmpty()
+        Dim man = Open()
+        Scalar(man, "UPDATE abaMdeBelege SET Empfaenger = '' WHERE MachineID = 'VMDE' AND MdeBelID = 2612190023")
+        Dim engine = Release(man, 2612190023L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(2002L, Count(man, "SELECT ReferenzBelPosID FROM abaMdeRueckMeldungen WHERE ReferenzBelID = 1001 AND IstEnde = 0"))
+    End Sub
+
+    ''' <summary>Two batch lines of one batch on a reference line give one batch entry of their summed quantity for the stock booking.</summary>
+    <Fact>
+    Public Sub MdePositionReferenz_ToLagerPosSumsTwoLinesOfTheSameBatch()
+        Dim man = Open()
+        Dim posRef = Load(man, 2612190011L).MdePositionen(0).MdePosReferenzen(0)
+        posRef.AddMdePositionCharge("CH-1").Menge = 2D
+        posRef.AddMdePositionCharge("CH-1").Menge = 3D
+        Dim chargen = posRef.ToLagerPos().ChargenCollection
+        Assert.Single(chargen)
+        Assert.Equal(5D, chargen(0).Menge)
+    End Sub
+
     ''' <summary>VMDE-12: the captured time is not posted to PPS without the PPS time capture licence.</summary>
     <Fact>
     Public Sub Save2PPSRueckmeldung_IsRefusedWithoutThePpsTimeCaptureLicence()

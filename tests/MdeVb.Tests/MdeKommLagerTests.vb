@@ -26,6 +26,27 @@ Public Class MdeKommLagerTests
                                                  "FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-UM' AND b.IstSollBeleg = -1"))
     End Sub
 
+    ''' <summary>An article with demand and no stock at all in the target area is moved in full.</summary>
+    <Fact>
+    Public Sub Umlagerung_MovesTheWholeDemandWhenTheTargetAreaHoldsNoStock()
+        Dim man = Open()
+        Scalar(man, "DELETE FROM ELBELORLagerplatzbestaende WHERE Mandant = 1 AND BestandsID = 962")
+        Using umlagerung As New MdeKommLagerUmlagerungsBelege()
+            Assert.True(umlagerung.Initialize(man, 7, New Message(), New ApplicationStateInfo()))
+            umlagerung.Quellbereich = "NACHSCHUB"
+            umlagerung.Zielbereich = "KOMMI"
+            umlagerung.Bedarfstermin = New Date(2026, 12, 22)
+            umlagerung.MdeBelegart = "C-UM"
+            umlagerung.Lagerbewegungsart = "LU"
+            Assert.True(umlagerung.Validate())
+            umlagerung.Prepare()
+            umlagerung.Execute()
+            Assert.Equal(0, umlagerung.Errors.NumberOfErrors)
+        End Using
+        Assert.Equal("U-200|12|61|62", Scalar(man, "SELECT p.Artikelnummer || '|' || CAST(p.MengeBasis AS INTEGER) || '|' || p.HerkunftsLPKennung || '|' || p.LagerPlatzID " &
+                                                 "FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-UM' AND b.IstSollBeleg = -1"))
+    End Sub
+
     ''' <summary>Source and target area must differ.</summary>
     <Fact>
     Public Sub Umlagerung_RefusesTheSameAreaAsSourceAndTarget()
