@@ -1,6 +1,10 @@
 Public Class MdePosRefChargen
 	Inherits System.Collections.ObjectModel.KeyedCollection(Of String, MdePositionRefCh)
 
+	Public Sub New()
+		MyBase.New(Nothing, -1)
+	End Sub
+
 	''' <summary>
 	''' Each batch gets a fresh random key, so duplicates are accepted. Lookup works only by index
 	''' or through ContainsCharge.
