@@ -783,7 +783,7 @@ Public Class SonderFunctions
                 Do Until Len(strTemp) >= lLengthToChange
                     strTemp = "0" & strTemp
                 Loop
-                strChargennummer = strChargennummer.Replace("{MonLfdNr" & lLengthToChange.ToString & "}", strTemp)
+                strChargennummer = strChargennummer.Replace("{MonLfdNr" & strChargennummer.Substring(lStartPos, lEndPos - lStartPos) & "}", strTemp)
             Loop
 
             'Formeln in der Chargengenerierung berechnen
@@ -891,7 +891,7 @@ Public Class SonderFunctions
                     Do Until Len(strTemp) >= lLengthToChange
                         strTemp = "0" & strTemp
                     Loop
-                    strLocalChargeNumber = strChargennummer.Replace("{Zaehler" & lLengthToChange.ToString & "}", strTemp)
+                    strLocalChargeNumber = strChargennummer.Replace("{Zaehler" & strChargennummer.Substring(lStartPos, lEndPos - lStartPos) & "}", strTemp)
                     sb = New StringBuilder
                     sb.AppendFormat("(Mandant = {0})", context.Mandant.Id)
                     sb.AppendFormat(" AND (Charge = {0})", SqlStrings.ToSqlString(strLocalChargeNumber))
@@ -908,7 +908,7 @@ Public Class SonderFunctions
                     End If
                 Loop
                 ' strTemp still holds the value of the first free try.
-                strChargennummer = strChargennummer.Replace("{Zaehler" & lLengthToChange.ToString & "}", strTemp)
+                strChargennummer = strChargennummer.Replace("{Zaehler" & strChargennummer.Substring(lStartPos, lEndPos - lStartPos) & "}", strTemp)
             End If
 
 
