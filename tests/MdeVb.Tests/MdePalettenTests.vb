@@ -54,6 +54,18 @@ Public Class MdePalettenTests
         Assert.Equal(2L, Count(man, "SELECT COUNT(*) FROM abaDruckPaletten"))
     End Sub
 
+    ''' <summary>VMDE-21: a second handling unit after the same article line finds its quantity used up and is skipped;
+    ''' the two pallets of the first are built and the document is processed.</summary>
+    <Fact>
+    Public Sub PalEtikettierung_SkipsASecondHandlingUnitOfTheSameArticleLine()
+        Dim man = Open()
+        Scalar(man, "INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, PosType, Artikelnummer, Bezeichnung1, Menge, Mengeneinheit, MengeBasis, MengeVerarbeitet, LagerPlatzID, HerkunftsLPKennung, ZielLPKennung, Status, SollmengeHandelseinheitJePalette, MitUebernameInArtikelstamm) VALUES (1, 'VMDP', 0, 2612190206, 3, 3, 1000, 'A-100', 'Schraube M6', 1, 'Stk', 1, 0, 11, 11, 11, 0, 10, 0)")
+        Scalar(man, "INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet) VALUES (1, 0, 2612190206, 3, 0, 0, 'VMDP', 1, 1, 0, 0, 0)")
+        Release(man, 2612190206L)
+        Assert.Equal(2L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Versandeinheit > 2011 AND Artikelnummer = 'A-100' AND Menge = 10"))
+        Assert.Equal(-1L, Verarbeitet(man, 2612190206L))
+    End Sub
+
     ''' <summary>VMDE-21: the counted pallet is built and its label position's settings go into the article.</summary>
     <Fact>
     Public Sub PalEtikettierungInventur_BuildsThePalletAndTakesTheLabelSettingsIntoTheArticle()
