@@ -201,6 +201,24 @@ Public Class ChargenEngineTests
         End Using
     End Sub
 
+    ' VRNZ-05: a batch-number template whose formula cannot be computed ([x]) makes no batch number: the list is
+    ' cancelled with an error instead of storing the half-replaced template.
+    <Fact>
+    Public Sub PlaceholderTemplateWithABadFormulaCancelsTheBatchNumber()
+        Using man = Open()
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Register(New belnetor.OfficeLine.Wawi.RENROZO.Chargen.GARRITIX.GARRITIXSonder())
+            Try
+                Dim ctx As New GarritixContextChargen(New ChargenItem(man, "CH-ART", 0, "")) With {.Method = "B{YYYY}[x]"}
+                man.ExecuteGARRITIX(belnetor.OfficeLine.Wawi.RENROZO.Basic.RueckverfolgbarkeitGarritixHelper.GetDefinitionListname(belnetor.OfficeLine.Integration.abaEnum.abaGarritixListId.garritixRueckverfolgbarkeitChargenpositionSaveBefore), ctx)
+                Assert.True(ctx.Cancel)
+                Assert.Equal("", ctx.ChargenItem.Charge)
+            Finally
+                Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear()
+            End Try
+        End Using
+    End Sub
+
 End Class
 
 Public Class PalettenFreigabeTests
