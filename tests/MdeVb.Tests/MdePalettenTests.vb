@@ -75,6 +75,20 @@ Public Class MdePalettenTests
         Assert.Equal(2L, Count(man, "SELECT USER_PalettenetikettAnzahl FROM ELBELORArtikel WHERE Artikelnummer = 'A-100'"))
     End Sub
 
+    ''' <summary>VMDE-21: an article counted with zero builds no pallet; the document is still processed and the label
+    ''' position's settings still go into the article.</summary>
+    <Fact>
+    Public Sub PalEtikettierungInventur_BuildsNoPalletForAnArticleCountedWithZero()
+        Dim man = Open()
+        For Each t In {"abaMdeBelegePositionen", "abaMdeBelegePositionenReferenz"}
+            Scalar(man, "UPDATE " & t & " SET Menge = 0, MengeBasis = 0 WHERE MachineID = 'VMDP' AND MdeBelID = 2612190207 AND MdeBelPosID = 1")
+        Next
+        Release(man, 2612190207L)
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM abaPalettenPos WHERE Versandeinheit > 2011"))
+        Assert.Equal(2L, Count(man, "SELECT USER_PalettenetikettAnzahl FROM ELBELORArtikel WHERE Artikelnummer = 'A-100'"))
+        Assert.Equal(-1L, Verarbeitet(man, 2612190207L))
+    End Sub
+
     ''' <summary>VMDE-22</summary>
     <Fact>
     Public Sub PalFreigabe_LocksThePalletWithALockReason()
