@@ -22,7 +22,7 @@ Public Class PalBestand
 
     Public Overrides Function Initialize(man As Mandant, belegjahr As Short, mdeBeleg As MdeBeleg, errors As ApplicationStateInfo, autoVerarbeiten As Boolean) As Boolean
 
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Initialize = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         Dim GenericConnection As GenericDataConnection = man.MainDevice.GenericConnection
         ' Wirkung is read from the Command parameters stored in abaMdeBelegarten for this
