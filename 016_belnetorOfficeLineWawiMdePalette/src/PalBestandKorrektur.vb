@@ -26,7 +26,7 @@ Public Class PalBestandKorrektur
 
     Public Overrides Function Initialize(man As Mandant, belegjahr As Short, mdeBeleg As MdeBeleg, errors As ApplicationStateInfo, autoVerarbeiten As Boolean) As Boolean
 
-        MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
+        Initialize = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
         Dim GenericConnection As GenericDataConnection = man.MainDevice.GenericConnection
         Dim strBelegArt As String = _
