@@ -14,8 +14,7 @@ Public Class PalNachDruck
   End Sub
 
   Public Overrides Function Initialize(ByVal man As Mandant, belegjahr As Short, mdeBeleg As MdeBeleg, ByVal errors As ApplicationStateInfo, autoVerarbeiten As Boolean) As Boolean
-    MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
-    Dim result As Boolean
+    Dim result As Boolean = MyBase.Initialize(man, belegjahr, mdeBeleg, errors, autoVerarbeiten)
 
     Return result
   End Function
