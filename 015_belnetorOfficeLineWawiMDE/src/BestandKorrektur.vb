@@ -103,7 +103,7 @@ Public Class BestandKorrektur
             OnMeterUpdate(New TaskMeterUpdateEventArgs())
 
             ' Success means no errors, or, when processing automatically, no warnings.
-            success = (AutoVerarbeiten And Errors.NumberOfWarnings = 0) Or Errors.NumberOfErrors = 0
+            success = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
         Catch ex As Exception
             success = False
             MdeBeleg.Errors.AppendError(25020, ex.Message)

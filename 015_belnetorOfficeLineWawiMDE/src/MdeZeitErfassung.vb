@@ -106,9 +106,8 @@ Public Class MdeZeitErfassung
                 Errors.CopyTo(MdeBeleg.Errors)
             End If
 
-            ' And binds before Or, so this commits whenever there are no errors. It also commits
-            ' with errors when AutoVerarbeiten is set and there are no warnings.
-            blnOK = AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0
+            ' This commits when there are no errors and, with AutoVerarbeiten set, no warnings.
+            blnOK = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
 
             If blnOK Then
                 Man.MainDevice.GenericConnection.CommitTransaction()

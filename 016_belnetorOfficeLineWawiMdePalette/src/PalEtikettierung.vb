@@ -149,7 +149,7 @@ Public Class PalEtikettierung
             End If
 
             '... infos and warnings can exist
-            ok = (MyBase.AutoVerarbeiten And Me.Errors.NumberOfWarnings = 0) Or Me.Errors.NumberOfErrors = 0
+            ok = (Not MyBase.AutoVerarbeiten Or Me.Errors.NumberOfWarnings = 0) And Me.Errors.NumberOfErrors = 0
 
             OnMeterUpdate(New TaskMeterUpdateEventArgs())
 
@@ -187,7 +187,7 @@ Public Class PalEtikettierung
             UpdateStammDaten()
 
             '... Infos abholen
-            ok = (MyBase.AutoVerarbeiten And Me.Errors.NumberOfWarnings = 0) Or Me.Errors.NumberOfErrors = 0
+            ok = (Not MyBase.AutoVerarbeiten Or Me.Errors.NumberOfWarnings = 0) And Me.Errors.NumberOfErrors = 0
             If (ok) Then
                 '... Druckt ohne Transaktion
                 PrintPalettenPrepare()

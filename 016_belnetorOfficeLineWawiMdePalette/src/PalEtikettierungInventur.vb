@@ -119,9 +119,8 @@ Public Class PalEtikettierungInventur
         Errors.CopyTo(MdeBeleg.Errors)
       End If
 
-      ' And binds tighter than Or, so this reads (AutoVerarbeiten And no warnings) Or no errors.
-      ' Without errors the document always counts as OK, even with warnings.
-      belegOK = AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0
+      ' The document counts as OK without errors and, in automatic processing, without warnings.
+      belegOK = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
       OnMeterUpdate(New TaskMeterUpdateEventArgs())
       If belegOK Then
 
@@ -149,7 +148,7 @@ Public Class PalEtikettierungInventur
       updateStammDaten()
       ' Evaluated again so that errors raised by updateStammDaten decide between commit and
       ' rollback.
-      belegOK = AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0
+      belegOK = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
       If belegOK Then
         PrintPalettenPrepare()
 

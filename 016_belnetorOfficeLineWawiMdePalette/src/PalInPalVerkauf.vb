@@ -87,9 +87,8 @@ Public Class PalInPalVerkauf
       If Errors.Count > 0 Then
         Errors.CopyTo(MdeBeleg.Errors)
       End If
-      ' And binds tighter than Or, so okay is True whenever there are no errors, or when
-      ' processing is automatic and there are no warnings.
-      okay = AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0
+      ' okay is True when there are no errors and, if processing is automatic, no warnings.
+      okay = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
 
       'Zielbelege erzeugen / fortsetzen und buchen
       If okay Then

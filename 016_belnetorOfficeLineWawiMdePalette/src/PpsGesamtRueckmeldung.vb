@@ -132,7 +132,7 @@ Public Class PpsGesamtRueckmeldung
 
             Save(rmGroup)
 
-            verarbeitungErfolgt = AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0
+            verarbeitungErfolgt = (Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0
 
             ' Prepare Paletten
             If verarbeitungErfolgt Then

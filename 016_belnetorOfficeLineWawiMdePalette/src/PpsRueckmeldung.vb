@@ -252,9 +252,9 @@ Public Class PpsRueckmeldung
             startTransaction = False
 
             ' The transaction is already committed, so a False result changes only the
-            ' document status, not the bookings. Example: 0 errors gives True. With
-            ' AutoVerarbeiten, 2 errors and 0 warnings also gives True.
-            Dim ok As Boolean = ((AutoVerarbeiten And Errors.NumberOfWarnings = 0) Or Errors.NumberOfErrors = 0)
+            ' document status, not the bookings. Example: 0 errors gives True, unless
+            ' AutoVerarbeiten is set and there are warnings.
+            Dim ok As Boolean = ((Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0)
 
             Return ok
 

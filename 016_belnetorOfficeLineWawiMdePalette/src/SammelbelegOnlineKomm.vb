@@ -105,9 +105,9 @@ Public Class SammelbelegOnlineKomm
 
 			OnMeterUpdate(New TaskMeterUpdateEventArgs)
 
-			' VB binds And tighter than Or, so processing continues when there are no errors, or
-			' when auto-processing is on and there are no warnings. Otherwise it stops here.
-			hasErrors = Not (AutoVerarbeiten And Errors.NumberOfWarnings = 0 Or Errors.NumberOfErrors = 0)
+			' Processing continues when there are no errors and, with auto-processing on, no
+			' warnings. Otherwise it stops here.
+			hasErrors = Not ((Not AutoVerarbeiten Or Errors.NumberOfWarnings = 0) And Errors.NumberOfErrors = 0)
 			' Return inside Try still runs the Finally block, so the log and status are written
 			' with hasErrors True.
 			If hasErrors Then
