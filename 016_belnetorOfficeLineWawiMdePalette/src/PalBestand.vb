@@ -111,10 +111,10 @@ Public Class PalBestand
                 Me.Errors.CopyTo(Me.MdeBeleg.Errors)
             End If
 
-            ' The run counts as successful when there are no errors at all, or, in automatic
-            ' mode, when there are no warnings.
+            ' The run counts as successful when there are no errors and, in automatic mode, no
+            ' warnings.
             bOkay = ((Me.AutoVerarbeiten = True) And (Me.Errors.NumberOfWarnings = 0))
-            bOkay = bOkay Or (Me.Errors.NumberOfErrors = 0)
+            bOkay = (bOkay Or Not Me.AutoVerarbeiten) And (Me.Errors.NumberOfErrors = 0)
 
             If bOkay Then
 
