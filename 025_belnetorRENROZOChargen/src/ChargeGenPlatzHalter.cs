@@ -153,7 +153,7 @@ namespace belnetor.RENROZO.Chargen
 
                 var tanCounterValue = ChargeDataFunctions.GetChargenTan(conn, transaction, tanIdName, manId, 1);
                 string tmpCounter = tanCounterValue.ToString().Length > length ? tanCounterValue.ToString().Substring(tanCounterValue.ToString().Length - length, length) : tanCounterValue.ToString();
-                chNummer = chNummer.Replace(string.Format("{{MonLfdNr{0}}}", length), tmpCounter.PadLeft(length, '0'));
+                chNummer = chNummer.Replace(chNummer.Substring(begin - 9, end - begin + 10), tmpCounter.PadLeft(length, '0'));
             }
 
 
@@ -202,6 +202,8 @@ namespace belnetor.RENROZO.Chargen
                     int begin = chNummer.IndexOf("{Zaehler") + 8;
                     int end = chNummer.IndexOf("}", begin - 8);
                     int.TryParse(chNummer.Substring(begin, (end - begin)), out zaehlerLength);
+                    // A width written with a leading zero or blank ("{Zaehler04}") is written as parsed.
+                    chNummer = chNummer.Replace(chNummer.Substring(begin - 8, end - begin + 9), "{Zaehler" + zaehlerLength + "}");
                 }
                 // Width n becomes the numeric format "000…" with n zeros, e.g. width 3 formats 7
                 // as "007".
