@@ -361,7 +361,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
         End If
 
         ' In silent mode, edited releases are overwritten without a dialog.
-        If BehaviourConfiguration?.VorhandeneFreigabenAusSollbelegenEntfernenWithoutMessage = False Then
+        If Not If(BehaviourConfiguration?.VorhandeneFreigabenAusSollbelegenEntfernenWithoutMessage, False) Then
           ' Fehlermeldung anzeigen
           If SuppressMessages = False Then
             ' nachfragen
