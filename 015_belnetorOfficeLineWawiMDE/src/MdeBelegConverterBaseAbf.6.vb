@@ -456,7 +456,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
                             ' --------------------------------------
                             If lagerplatzIdNeu > 0 Then
                                 ' Lagerplatz
-                                If istGleichePos Then istGleichePos = mdePosSource.LagerplatzID = lagerplatzIdNeu
+                                If istGleichePos Then istGleichePos = mdePosFound.LagerplatzID = lagerplatzIdNeu
 
                             Else
                                 ' Lagerplatz
