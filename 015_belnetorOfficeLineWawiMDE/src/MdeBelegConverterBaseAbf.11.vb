@@ -210,7 +210,7 @@ Partial Public MustInherit Class MdeBelegConverterBaseAbf
 
                 If vorpos.Parent.UserProperties.Contains("USER_Teilmengenlieferung") Then
                     ' ist der Auftrag als Teilmengenlieferung angelegt (APP->Auftrag)
-                    If Not ConversionHelper.ToBoolean(vorpos.Parent.UserProperties("USER_Teilmengenlieferung")) Then
+                    If Not ConversionHelper.ToBoolean(vorpos.Parent.UserProperties("USER_Teilmengenlieferung").Value) Then
 
                         ' This fails when another MDE position and this one both have different
                         ' Liefertermine after today, or when anzahlPosOCDate is above 0. Or
