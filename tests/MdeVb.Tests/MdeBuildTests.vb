@@ -280,4 +280,31 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
     End Sub
 
+    ''' <summary>VMDE-01: preparing a document drops only the empty batch entry of a position without batch obligation.</summary>
+    <Fact>
+    Public Sub PrepareMdeBeleg_DropsOnlyTheEmptyBatchEntryOfAPositionWithoutBatchObligation()
+        Dim man = Open()
+        Scalar(man, "INSERT INTO abaMdeBelegePositionenReferenzCh (Mandant, SessionID, MdeBelID, MdeBelPosID, MdeBelPosChID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Charge, Menge) " &
+                    "VALUES (1, 0, 2612190012, 1, 1, 0, 0, 'VMDE', 'C1', 2), (1, 0, 2612190012, 1, 2, 0, 0, 'VMDE', '', 1), (1, 0, 2612190012, 1, 3, 0, 0, 'VMDE', 'C2', 2)")
+        Dim helper As New MdeBelegHelper()
+        helper.Initialize(man, Load(man, 2612190012L), True)
+        helper.PrepareMdeBeleg()
+        Dim chargen = helper.VorbereiteterMdeBeleg.MdePositionen(0).MdePosReferenzen(0).MdePosRefChargen.Select(Function(c) c.Charge).OrderBy(Function(c) c).ToArray()
+        Assert.Equal({"C1", "C2"}, chargen)
+    End Sub
+
+    ''' <summary>VMDE-01: preparing a sales document refuses a delivery beyond the allowed share over the ordered quantity
+    ''' of the order position (5 delivered + 5 of 8 ordered is 25 % over, 10 % allowed).</summary>
+    <Fact>
+    Public Sub PrepareMdeBeleg_RefusesADeliveryBeyondTheOrderedQuantityOfTheOrderPosition()
+        Dim man = Open()
+        Scalar(man, "INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250200469, 0, '*', '-1', 0), (1, 250200470, 0, '*', '10', 0)")
+        Scalar(man, "UPDATE ELBELORVKVorgaengePositionen SET GGGeliefert = 5 WHERE Mandant = 1 AND VorPosID = 511")
+        Scalar(man, "UPDATE abaMdeBelegePositionenReferenz SET VorPosID = 511 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190012")
+        Dim helper As New MdeBelegHelper()
+        helper.Initialize(man, Load(man, 2612190012L), True)
+        Assert.False(helper.PrepareMdeBeleg())
+        Assert.Contains("Überliefern", helper.Errors.GetDescriptionSummary())
+    End Sub
+
 End Class
