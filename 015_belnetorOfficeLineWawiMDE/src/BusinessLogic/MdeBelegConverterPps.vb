@@ -3192,9 +3192,9 @@ Partial Public Class MdeBelegConverterPps
                 Dim dateiName As String = FreigabeProtokollDateiname
 
                 dateiName = dateiName.Replace("$D$", Today.ToString("yyyy-MM-dd"))
-                ' 'hh' is the 12-hour clock, so 14:05:09 becomes 020509. $D$ takes the date as
+                ' 'HH' is the 24-hour clock, so 14:05:09 becomes 140509. $D$ takes the date as
                 ' yyyy-MM-dd.
-                dateiName = dateiName.Replace("$T$", TimeOfDay.ToString("hhmmss"))
+                dateiName = dateiName.Replace("$T$", TimeOfDay.ToString("HHmmss"))
 
                 Dim freigabeProtokollVerzeichnis As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
 
