@@ -227,18 +227,17 @@ Partial Public Class BelegImporter
             ' Without deep, only header fields are compared and references are ignored.
             If Not deep Then Return Result
             If Result Then
-                ' Every reference of one position is compared with every reference of the other.
-                ' Two positions with references therefore count as equal only when all of those
-                ' references share the same keys. With no references on either side, the header
-                ' comparison alone decides.
+                ' Every reference of one position must have an equal reference in the other.
+                ' With no references on either side, the header comparison alone decides.
                 For Each mdePosRef In mdePos.MdePosReferenzen
+                    Dim refGefunden As Boolean = False
                     For Each mdePosRefA As MdePositionReferenz In mdePosA.MdePosReferenzen
-                        If Result Then
-                            Result = MdePosRefEquals(mdePosRefA, mdePosRef, deep, subKeysOnly)
-                        Else
+                        If MdePosRefEquals(mdePosRefA, mdePosRef, deep, subKeysOnly) Then
+                            refGefunden = True
                             Exit For
                         End If
                     Next
+                    Result = refGefunden OrElse mdePosA.MdePosReferenzen.Count = 0
                     If Not Result Then Exit For
                 Next
             End If
@@ -292,21 +291,22 @@ Partial Public Class BelegImporter
                 End If
             End If
 
-            ' A deep comparison also requires the same pallet count and matching keys on every
-            ' pallet pair.
+            ' A deep comparison also requires the same pallet count and, for every pallet, a
+            ' pallet with matching keys in the other list.
             If Not deep Then Return Result
 
             If Result Then Result = _
                mdePosRef.CountPaletten = mdePosRefA.CountPaletten
             If Result Then
                 For Each mdePosRefPal In mdePosRef.MdePosRefPaletten
+                    Dim palGefunden As Boolean = False
                     For Each mdePosRefPalA As MdePositionRefPal In mdePosRefA.MdePosRefPaletten
-                        If Result Then
-                            Result = MdePosRefPalEquals(mdePosRefPal, mdePosRefPalA, keysOnly)
-                        Else
+                        If MdePosRefPalEquals(mdePosRefPal, mdePosRefPalA, keysOnly) Then
+                            palGefunden = True
                             Exit For
                         End If
                     Next
+                    Result = palGefunden
                     If Not Result Then Exit For
                 Next
             End If
