@@ -431,6 +431,7 @@ Public Class ExportHelper
             End Try
 
 
+            Try
             ' selektieren der Paletten die aufgenommen werden sollen
             Using deviceZeile As IGenericReader = GetTransporteinheitExportPalettenSelectCommand(man, transporteinheit, mitUrsprungsMenge, beleg, lagerkennung, platzId, exportLagerbestand, exportLagerplatzbestand).ExecuteReader
                 ' übernehmen der Daten in das Verarbeitungsformat
@@ -460,6 +461,10 @@ Public Class ExportHelper
                 End While
 
             End Using
+            Catch ex As Exception
+                FileClose(nDatei)
+                Throw
+            End Try
 
             ' After the file is closed, the export date is stamped and only then is the mail sent.
             ' LookupTransporteinheitExportiert reads that date to warn on the next export of this
@@ -703,6 +708,7 @@ Public Class ExportHelper
             End Try
 
 
+            Try
             ' ermitteln einer neuen Export-BelegID
             If Not exportBelegId > 0 Then
                 exportBelegId = Global.belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.GetPalettenTan(man, TAN_PRAEFIX_EXPORT_PALETTEN, 1)
@@ -762,6 +768,10 @@ Public Class ExportHelper
                 End While
 
             End Using
+            Catch ex As Exception
+                FileClose(nDatei)
+                Throw
+            End Try
 
             ' The export date is stamped once the file is closed, before the pallets are updated
             ' and the mail is sent.
@@ -2314,10 +2324,10 @@ Public Class ExportHelper
 
                 If belegErfassungsart = Erfassungsart.EK Then
                     tmpVal = ConversionHelper.ToString( _
-                         oMan.MainDevice.GenericConnection.Lookup.GetInt32("A0Empfaenger", TBL_EKBEL, builder.ToString, 0))
+                         oMan.MainDevice.GenericConnection.Lookup.GetString("A0Empfaenger", TBL_EKBEL, builder.ToString, ""))
                 Else
                     tmpVal = ConversionHelper.ToString( _
-                         oMan.MainDevice.GenericConnection.Lookup.GetInt32("A0Empfaenger", TBL_VKBEL, builder.ToString, 0))
+                         oMan.MainDevice.GenericConnection.Lookup.GetString("A0Empfaenger", TBL_VKBEL, builder.ToString, ""))
                 End If
 
                 exportDateiname = StringHelper.ReplaceString(exportDateiname, tmpVal, "$A0Empfaenger$")
