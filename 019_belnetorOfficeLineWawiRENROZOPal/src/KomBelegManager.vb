@@ -208,7 +208,7 @@ Partial Public Class KomBelegManager
                 If String.IsNullOrWhiteSpace(.HergestelltVonBenutzer) Then
                     .HergestelltVonBenutzer = Mitarbeiternummer(_man, _man.Benutzer.Name)
                 End If
-                .Herstellungsdatum = Date.Now
+                If Not DateTimeHelper.IsValidDate(herstellungsdatum) Then .Herstellungsdatum = Date.Now
                 .SchichtId = CurrentSchichtID(_man)
                 .Schichtart = CurrentSchichtArt(_man)
                 .Schichtnummer = CurrentSchichtNummer(_man)
@@ -636,6 +636,7 @@ Partial Public Class KomBelegManager
 
                 ' MengeLager is converted from the base quantity into the article's storage unit.
                 buchung.MengeLager = art.GetMenge(pos.MengeBasis, abaEnum.abaArtikelMengenart.MengenartLager)
+                mengeBasis = pos.MengeBasis
                 buchung.Einstandspreis = art.GetLetzterMEK() * mengeBasis
                 ' Einzelpreis is set only for a non-zero MengeLager, which avoids a division by
                 ' zero. Example: Einstandspreis 12.00 and MengeLager 4 give 3.00.
@@ -841,9 +842,9 @@ Partial Public Class KomBelegManager
             ' currentStatus keeps the batch-derived value so the comparison below can tell whether
             ' the source palette changed it.
             Dim currentStatus As abaEnum.abaFREIGABE_STATUS = _komBeleg.ResultPalette.FreigabeStatus
-            _komBeleg.ResultPalette.FreigabeStatus = 0
+            _komBeleg.ResultPalette.FreigabeStatus = status
             If _komBeleg.ResultPalette.FreigabeStatus = 0 Then
-                _komBeleg.ResultPalette.FreigabeStatus = GetFreigabestatus(_komBeleg.ResultPalette.FreigabeStatus, sourcePalettePos.ParentPalette.FreigabeStatus)
+                _komBeleg.ResultPalette.FreigabeStatus = GetFreigabestatus(currentStatus, sourcePalettePos.ParentPalette.FreigabeStatus)
 
                 ' "<System>" marks the automatic release set in InitMischpalette; it is always
                 ' replaced by the releaser of the source palette.
