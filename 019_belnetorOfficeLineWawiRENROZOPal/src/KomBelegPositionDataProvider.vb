@@ -78,6 +78,8 @@ Friend Class KomBelegPositionDataProvider
             komPosition.MengeBasisNKS = ConversionHelper.ToInt16(reader("MengeBasisNKS"))
             komPosition.Chargenpflicht = ConversionHelper.ToInt16(reader("Chargenpflicht"))
             komPosition.Nachweispflicht = ConversionHelper.ToInt16(reader("Nachweispflicht"))
+            komPosition.PosIndex = ConversionHelper.ToInt32(reader("PosIndex"))
+            komPosition.LangText = ConversionHelper.ToString(reader("Langtext"))
 
             Return komPosition
 
@@ -148,6 +150,8 @@ Friend Class KomBelegPositionDataProvider
 
             End Select
 
+            Return True
+
         Catch ex As Exception
             ' Errors here are logged into the parent's Errors and not rethrown.
             LogError(ex, komPosition.Parent.Errors)
@@ -178,11 +182,12 @@ Friend Class KomBelegPositionDataProvider
         Try
 
             ' A BelPosID of zero or less marks a new position, which draws its ID from
-            ' GetPalettenTan. An existing position has its row deleted first.
+            ' GetPalettenTan. An existing position has its row and child rows deleted first.
             If komPos.BelPosID <= 0 Then
                 komPos.BelPosID = GetPalettenTan(man, "abaKomBelegePositionen", 1)
             Else
                 Delete(man, komPos)
+                deleteChildRows(man, komPos)
             End If
 
             Dim strSql As Text.StringBuilder
@@ -285,6 +290,18 @@ Friend Class KomBelegPositionDataProvider
         strSql.AppendFormat(" AND (BelPosId = {0})", komPos.BelPosID)
 
         man.MainDevice.GenericConnection.ExecuteNonQuery(strSql.ToString())
+
+    End Sub
+
+    Private Shared Sub deleteChildRows(ByVal man As Mandant, ByVal komPos As KomBelegPosition)
+
+        For Each tabelle As String In New String() {"abaKomBelegePositionenPal", "abaKomBelegePositionenChargen", "abaKomBelegePositionenSerienNr"}
+            Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand("DELETE FROM " & tabelle & " WHERE (Mandant = @Mandant) AND (BelID = @BelID) AND (BelPosID = @BelPosID)", True)
+            cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
+            cmd.AppendInParameter("BelID", GetType(Integer), komPos.Parent.BelID)
+            cmd.AppendInParameter("BelPosID", GetType(Integer), komPos.BelPosID)
+            cmd.ExecuteNonQuery()
+        Next
 
     End Sub
 
