@@ -521,8 +521,11 @@ Partial Public Class Ladungstraeger
         ' User fields are compared only when this instance has already loaded them. Values are
         ' compared by their text.
         If (Not _userProperties Is Nothing AndAlso Not Me.UserProperties Is Nothing) Then
+            If lt.UserProperties Is Nothing Then
+                Return False
+            End If
             For Each dufE In UserProperties
-                If Not dufE.Value.ToString = lt.UserProperties(dufE.Name).Value.ToString Then
+                If lt.UserProperties(dufE.Name) Is Nothing OrElse Not dufE.Value.ToString = lt.UserProperties(dufE.Name).Value.ToString Then
                     Return False
                 End If
             Next
