@@ -530,10 +530,12 @@ Public Class LadungstraegerBaseDataProvider
         If typ = Ladungstraegertyp.Ladungstraeger Then
             If palette.Ladungstraeger Is Nothing Then Exit Sub
             cmd = SqlPaletten.PaletteLadungstraegerSaveCommandInventur(man, palette, palette.Ladungstraeger, zaehllisteId, position)
+            cmd.ExecuteNonQuery()
         Else
             If palette.Lagentrenner Is Nothing Then Exit Sub
             For Each l As Ladungstraeger In palette.Lagentrenner
                 cmd = SqlPaletten.PaletteLadungstraegerSaveCommandInventur(man, palette, l, zaehllisteId, position)
+                cmd.ExecuteNonQuery()
             Next
         End If
     End Sub
