@@ -252,9 +252,6 @@ Public Class PalPosReferenceDataProvider
                 palPosRef.SerienNrEintraege.Add(New SeriennummernEintrag() With {.Seriennummer = seriennr})
                 aggregiertMenge += 1
             End If
-            If String.IsNullOrEmpty(charge) And String.IsNullOrEmpty(seriennr) Then
-                aggregiertMenge += ConversionHelper.ToDecimal(reader.Item("MengeBasis"))
-            End If
             If mengeBasisRequired > 0 And aggregiertMenge >= mengeBasisRequired Then
                 Return
             End If
