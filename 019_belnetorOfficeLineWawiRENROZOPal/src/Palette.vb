@@ -903,10 +903,10 @@ Partial Public Class Palette
       Me.CalculateVolumen(Me.Hoehe, Me.Breite, Me.Laenge)
     End If
     If Me.Volumen <> 0 Then
-      Me.CalculateRaumgewicht(Me.Volumen)
+      Me.Raumgewicht = Me.CalculateRaumgewicht(Me.Volumen)
     End If
     If Me.Breite <> 0 OrElse Me.Laenge <> 0 Then
-      Me.CalculateLademeter(Me.Breite, Me.Laenge)
+      Me.Lademmeter = Me.CalculateLademeter(Me.Breite, Me.Laenge)
     End If
   End Sub
   Public Function CalculateLademeter(ByVal value As Decimal, ByVal Value2 As Decimal) As Decimal
