@@ -83,10 +83,10 @@ Partial Public Class PalettePosition
             If Not String.IsNullOrEmpty(_collectionKey) Then Return _collectionKey
             ' The key is built once and cached as soon as Versandeinheit is non-empty and StID
             ' is positive; before that it stays empty. ToString reads the fields. Reading
-            ' Versandeinheit here copies the palette value into the field, but Belegjahr comes
-            ' from the palette only if its getter has run before, otherwise the key holds 0
-            ' for the year.
+            ' Versandeinheit and Belegjahr here copies the palette values into the fields
+            ' before the key is built.
             If Not String.IsNullOrEmpty(Versandeinheit) AndAlso _stID > 0 Then
+                Dim jahr As Short = Belegjahr
                 _collectionKey = Me.ToString
             End If
             Return _collectionKey
@@ -845,14 +845,14 @@ Partial Public Class PalettePosition
             Dim chargenMenge As Decimal
 
             'Basisinfos checken. Wichtig ist die Versandeinheit
-            If _versandeinheit = Nothing Then
-
+            If Info.IsNullOrEmpty(Versandeinheit) Then
+                bCanOK = False
+                Errors.AppendError(5011, String.Format(My.Resources.ErrorValueInValid, "Versandeinheit"))
             Else
 
 
-                ' These checks run only when the field is non-empty. In VB, = treats an empty
-                ' string as equal to Nothing, so a position whose Versandeinheit field is
-                ' empty skips them and the EAN check as well.
+                ' These checks run only when a Versandeinheit is present, from the field or
+                ' the palette. A missing one is reported above and skips the EAN check.
                 If Info.IsNullOrEmpty(Versandeinheit) Then
                     bCanOK = False
                     Errors.AppendError(5011, String.Format(My.Resources.ErrorValueInValid, "Versandeinheit"))
@@ -1157,11 +1157,9 @@ Partial Public Class PalettePosition
                 Case -1
                     ' Übersetzungsroutine in die Rechenwelt
                     Dim mengeHandelseinheitenNew As Decimal = 0D
-                    ' Inside this method the name refers to the Decimal parameter, which hides
-                    ' the read-only property of the same name. This assignment changes only
-                    ' the local value; the field _mengeVerbrauchereinheitenJeHandelseinheit
-                    ' stays as it was.
-                    MengeVerbrauchereinheitenJeHandelseinheit = verbrauchereinheitenJeHandelseinheit
+                    ' The count per trade unit is stored in the field, which Recalc below
+                    ' reads.
+                    _mengeVerbrauchereinheitenJeHandelseinheit = verbrauchereinheitenJeHandelseinheit
                     If verbrauchereinheitenJeHandelseinheit <> 0 Then
                         mengeHandelseinheitenNew = Transform(menge, verbrauchereinheitenJeHandelseinheit, False,
                                                                     MengeHandelseinheitNks, 0)
@@ -1547,9 +1545,9 @@ Partial Public Class PalettePosition
                 Case ArtikelMengenart.LMEmengenart
                     umrechnungVonBasisInHEToBasisInVE = _mengeLagerUmrechnung
                 Case -1
-                    ' With a free trade unit, the base quantity itself stands in for the
-                    ' factor, so a fixed consumer unit yields base quantity / consumer factor.
-                    umrechnungVonBasisInHEToBasisInVE = _mengeBasis
+                    ' With a free trade unit, its stored factor gives the base units per trade
+                    ' unit, so a fixed consumer unit yields trade factor / consumer factor.
+                    umrechnungVonBasisInHEToBasisInVE = _mengeHandelseinheitUmrechnung
                     If _mengeHandelseinheiten <> Decimal.Zero Then
                         umrechnungVon1VEInHEoderBasis = _mengeVerbrauchereinheiten / _mengeHandelseinheiten
                     End If
@@ -1727,9 +1725,9 @@ Partial Public Class PalettePosition
         ' The parameter MengeEKUmrechnung hides the property of the same name, so Me. is
         ' needed to reach the getter. The getter reads the field set two lines above and turns
         ' a stored 0 into 1.
-        _mengeBasis = Transform(_menge, Me.MengeEKUmrechnung, True, MengeBasisNKS)
+        _mengeBasis = Transform(menge, Me.MengeEKUmrechnung, True, MengeBasisNKS)
         _mengeart = _mengeart
-        _mengeneinheit = Mengeneinheit
+        _mengeneinheit = MengeneinheitEK
         RecalcGewicht()
         Recalc()
     End Sub
