@@ -666,7 +666,7 @@ Public Class PalettenManager
             End If
 
             If PalettenDataProvider.GetPaletten(_man, lagerbuchung).Contains(ret.ParentPalette.CollectionKey) Then
-                PalettenDataProvider.GetPaletten(_man, lagerbuchung)(ret.ParentPalette.CollectionKey).Merge(palettePos)
+                PalettenDataProvider.GetPaletten(_man, lagerbuchung)(ret.ParentPalette.CollectionKey).Merge(ret)
             Else
                 'Hier vorsicht weil klon
                 PalettenDataProvider.GetPaletten(_man, lagerbuchung).Add(ret.ParentPalette)
@@ -800,6 +800,7 @@ Public Class PalettenManager
         'bei reversbuchung methoden rumdrehen
         'benötigt werden alle Positionen welche einen tracking eintrag benötigen
         '###Rückmeldungspalette
+        Dim reversed As Boolean = False
         Try
 
             Dim pal = Me.GetPalette(versandeinheit, belegJahr)
@@ -807,6 +808,7 @@ Public Class PalettenManager
             Dim rueckpalette = rmPaletten(pal.CollectionKey)
             If rueckpalette Is Nothing Then Return True
             _behaviourConfig.Reverce()
+            reversed = True
             For Each pos1 In rueckpalette.Positionen
                 Dim pos = CType(pos1, PalettePosition)
                 PPSIntegration.ExtractLagerPos(rueckmeldung, PalettenConvertor.ToLagerPosition(pos))
@@ -819,11 +821,12 @@ Public Class PalettenManager
                 synchronizePalette(pos, PalettenConvertor.ToLagerPosition(pos), pos.Collis)
             Next
             rmPaletten.Remove(rueckpalette.CollectionKey)
-            _behaviourConfig.Reverce()
             Return True
         Catch ex As Exception
             Integration.Tools.LogError(ex, Me.Errors)
             Return False
+        Finally
+            If reversed Then _behaviourConfig.Reverce()
         End Try
     End Function
 
@@ -1103,7 +1106,7 @@ Public Class PalettenManager
     ''' siehe Parent synchronosation copy sync </remarks>
     Private Function synchronizePalette(ByVal palette As Palette) As Palette
         If palette.Positionen.Count > 0 Then Throw New NotImplementedException("Not for Palette with positionen")
-        Dim pal = Me.GetPalette(palette.Versandeinheit, palette.Belegjahr)
+        Dim pal = MyBase.GetPaletteStamm(palette.Versandeinheit, palette.Belegjahr)
         If _behaviourConfig.LagerWirkung = PalLagerWirkung.keine Then
             'do nothing 
         ElseIf _behaviourConfig.LagerWirkung = PalLagerWirkung.Jahreszugang Then
@@ -1600,6 +1603,8 @@ Public Class PalettenManager
             Integration.Tools.LogError(ex, Errors)
             Return False
         Finally
+            RemoveHandler PalettenDataProvider.Progress, AddressOf _kombelegManager_Progress
+            RemoveHandler TrackingQueueDataProvider.Progress, AddressOf _kombelegManager_Progress
             If tan Then
                 _man.MainDevice.GenericConnection.RollbackTransaction()
                 tan = False
@@ -1628,13 +1633,14 @@ Public Class PalettenManager
         If Not pal.VaterPalette Is Nothing Then
             RemovePaletteFromVater(pal)
         End If
+        Dim quellLagerplatzID As Integer = pal.LagerplatzID
         For Each lBuchung As belnetorLagerplatzBuchung In lagerplatzBuchungen
             lagerplatzBuchungsenAfterSave.Add(lBuchung)
             Dim evt As New TrackingEvent(False)
             evt.PalettePos = CType(lBuchung.Bag.ObjectValues.Item("PalettePosition"), PalettePosition)
             evt.EventType = TrackingEventType.LgrGo
             evt.LagerWirkung = PalLagerWirkung.jahresZugangMitBestand
-            evt.QuellLagerPlatzId = pal.LagerplatzID
+            evt.QuellLagerPlatzId = quellLagerplatzID
             evt.ZielLagerPlatzId = zielLagerplatzID
             evt.LagerBuchung = lBuchung
             Me.TrackingQueue.enqueue(_man, evt)
@@ -1758,6 +1764,7 @@ Public Class PalettenManager
                             End If
                             meldungsText = belnetor.OfficeLine.Wawi.RENROZO.Basic.BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(_man, String.Format(My.Resources.Resources.MessagePalette, BasicFunctions.Versandeinheit2Palettennummer(_man, palette.Versandeinheit), meldungsText))
                             Errors.AppendError(25020, meldungsText)
+                            ret = False
                             Exit For
                         End If
                     Next
@@ -1876,6 +1883,8 @@ Public Class PalettenManager
                     If rueck.Delete(False, False) Then
                     Else
                         msgvalue = ("Fehler")
+                        Errors.AppendError(25020, msgvalue)
+                        Exit Sub
                     End If
                 End If
                 rueck = Nothing
@@ -1922,13 +1931,14 @@ Public Class PalettenManager
 
                         Else
                             lBuchung.Errors.CopyTo(Errors)
+                            _behaviourConfig = behCFG
                             Exit Sub
                         End If
                     Next
                 End If
                 _behaviourConfig = behCFG
                 ' ExecuteAfterOL saves the palettes and tracking produced by the EM bookings.
-                ExecuteAfterOL()
+                If Not ExecuteAfterOL() Then Exit Sub
             End If
             '
             '****** Target Rueckmeldung loeschen Ende   ************************************************************** 
@@ -2051,7 +2061,10 @@ Public Class PalettenManager
         tmpPos.Menge = Math.Abs(tmpPos.Menge)
         tmpPos.MengeBasis = Math.Abs(tmpPos.MengeBasis)
 
-        If Me._behaviourConfig.LagerWirkung = PalLagerWirkung.keine Then Exit Sub
+        If Me._behaviourConfig.LagerWirkung = PalLagerWirkung.keine Then
+            If lagerPos.MengeBasis < 0D Then Me._behaviourConfig.Reverce()
+            Exit Sub
+        End If
         ' For Jahreszugang without split, stock moves from the palette place to the booking
         ' place before the save, so the withdrawal finds it there. For Bestand it moves from
         ' the booking place back to the palette place after the save.
@@ -2153,6 +2166,7 @@ Public Class PalettenManager
                 'Lagerumbuchung erstellen
                 'Bei reversbuchungen soll Palette wieder  verlinkt werden mit der UserOberfläcche nicht 
                 'siehe addRueckmeldung 
+                Dim pushed As Boolean = False
                 Try
                     Dim lagerFect As LagerFunctions = New LagerFunctions(_man, Integration.BasicFunctions.AppDate, Integration.BasicFunctions.ManJahr)
                     Dim lPlatzBuchungen = New LagerplatzBuchungCollection()
@@ -2165,6 +2179,7 @@ Public Class PalettenManager
                     ' current one.
                     Dim removeVater As Boolean = Me.BehaviorConfig.RemoveFromVater
                     Me.PushBehaviourConfig(BehaviourConfigurationDataProvider.Create(Me._man, TrackingEventType.LgrGo, bewegungsArt, Me.Errors, ""))
+                    pushed = True
                     Me.BehaviorConfig.RemoveFromVater = removeVater
                     For index As Integer = 0 To lPlatzBuchungen.Count - 1
                         Dim lBuchung1 As belnetorLagerplatzBuchung = CType(lPlatzBuchungen(index), belnetorLagerplatzBuchung)
@@ -2176,7 +2191,6 @@ Public Class PalettenManager
                         Me.lagerPlatzBuchungenBeforeSave.Add(lBuchung1)
                         Me.AddPalette(ppos, ppos.ToLagerPosition(), Nothing, Nothing, lBuchung1, zielLagerPlatzId)
                     Next
-                    Me.PopBehaviorConfig()
 
                 Catch ex As Exception
                     Dim message As String
@@ -2186,6 +2200,8 @@ Public Class PalettenManager
                         message = ex.Message
                     End If
                     Errors.AppendError(25020, message)
+                Finally
+                    If pushed Then Me.PopBehaviorConfig()
                 End Try
 
             End If
