@@ -317,7 +317,7 @@ Public MustInherit Class PalettenManagerBase
     End Function
 
     Public Overridable Sub PushBehaviourConfig(behConfig As BehaviorConfiguration)
-        _behaviourConfigStack.Push(behConfig)
+        _behaviourConfigStack.Push(_behaviourConfig)
         _behaviourConfig = behConfig
     End Sub
 
@@ -362,7 +362,8 @@ Public MustInherit Class PalettenManagerBase
             belnetor.OfficeLine.Integration.Tools.LogError(ex, Errors)
             Return False
         Finally
-
+            RemoveHandler PalettenDataProvider.Progress, AddressOf Me.OnExternalProgress
+            RemoveHandler TrackingQueueDataProvider.Progress, AddressOf Me.OnExternalProgress
         End Try
     End Function
 
