@@ -96,12 +96,12 @@ Public Class PalettenManagerImport
       ' Platten Werte übernehmen
       palette.CopyValues(stamm)
       If Not palette.Ladungstraeger Is Nothing Then
-        stamm.Ladungstraeger = palette.Ladungstraeger.Clone(palette)
+        stamm.Ladungstraeger = palette.Ladungstraeger.Clone(stamm)
       Else
         stamm.Ladungstraeger = Nothing
       End If
       If Not palette.Lagentrenner Is Nothing Then
-        stamm.Lagentrenner = palette.Lagentrenner.Clone(palette)
+        stamm.Lagentrenner = palette.Lagentrenner.Clone(stamm)
       Else
         stamm.Lagentrenner = Nothing
       End If
