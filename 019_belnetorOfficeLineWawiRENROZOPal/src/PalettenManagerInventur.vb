@@ -107,8 +107,8 @@ Public Class PalettenManagerInventur
             sb.Append(" AND EXISTS(")
             sb.Append("  SELECT 1 FROM abaPalettenPos tPPos WITH (ReadUncommitted)")
             sb.Append("   INNER JOIN KHKIVBelegePositionen WITH (ReadUncommitted)")
-            sb.Append("    ON KHKIVBelegePositionen.Mandant = KHKIVBelege.Mandant")
-            sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = KHKIVBelege.ZaehllisteID")
+            sb.Append("    ON KHKIVBelegePositionen.Mandant = @Mandant")
+            sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = @ZaehllisteID")
             sb.Append("    AND KHKIVBelegePositionen.Artikelnummer = tPPos.Artikelnummer")
             sb.Append("    AND KHKIVBelegePositionen.AuspraegungID = tPPos.AuspraegungID")
             sb.Append("    WHERE tPPos.Mandant = abaPaletten.Mandant")
@@ -178,8 +178,8 @@ Public Class PalettenManagerInventur
             sb.Append(" AND EXISTS(")
             sb.Append("  SELECT 1 FROM abaPalettenPos tPPos WITH (ReadUncommitted)")
             sb.Append("   INNER JOIN KHKIVBelegePositionen WITH (ReadUncommitted)")
-            sb.Append("    ON KHKIVBelegePositionen.Mandant = KHKIVBelege.Mandant")
-            sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = KHKIVBelege.ZaehllisteID")
+            sb.Append("    ON KHKIVBelegePositionen.Mandant = @Mandant")
+            sb.Append("    AND KHKIVBelegePositionen.ZaehllisteID = @ZaehllisteID")
             sb.Append("    AND KHKIVBelegePositionen.Artikelnummer = tPPos.Artikelnummer")
             sb.Append("    AND KHKIVBelegePositionen.AuspraegungID = tPPos.AuspraegungID")
             sb.Append("    WHERE tPPos.Mandant = abaPaletten.Mandant")
@@ -295,6 +295,9 @@ Public Class PalettenManagerInventur
             ' pal(1) is not the year.
             Dim pal() As String = paleKey.Split(New Char() {":"c})
             Dim palStamm As Palette = MyBase.GetPaletteStamm(pal(0), CShort(pal(1)))
+            If palStamm Is Nothing Then
+                Continue For
+            End If
             ' Zeroing the stored quantity makes the counted quantities booked in by
             ' ProcessZugang replace the old stock instead of adding to it.
             palStamm.ResetMenge()
@@ -337,7 +340,7 @@ Public Class PalettenManagerInventur
     Private Sub ProcessZugang(palPos As PalettePosition)
         Dim pal As Palette = MyBase.GetPaletteStamm(palPos.Versandeinheit, palPos.Belegjahr)
         If pal Is Nothing Then
-            GetNewPalette(palPos.Versandeinheit, palPos.Belegjahr, ConversionHelper.ToInt16(palPos.ParentPalette.MaschinenNummer))
+            pal = GetNewPalette(palPos.Versandeinheit, palPos.Belegjahr, ConversionHelper.ToInt16(palPos.ParentPalette.MaschinenNummer))
         End If
         ' An existing stored position absorbs the counted quantity and collis. Otherwise a new
         ' position is created and filled from the counted one.
@@ -363,7 +366,7 @@ Public Class PalettenManagerInventur
     Private Sub ProcessZugang(pal As Palette)
         Dim palStamm As Palette = MyBase.GetPaletteStamm(pal.Versandeinheit, pal.Belegjahr)
         If palStamm Is Nothing Then
-            GetNewPalette(pal.Versandeinheit, pal.Belegjahr, ConversionHelper.ToInt16(pal.MaschinenNummer))
+            palStamm = GetNewPalette(pal.Versandeinheit, pal.Belegjahr, ConversionHelper.ToInt16(pal.MaschinenNummer))
         End If
         ProcessZugangPalette(palStamm, pal.LagerplatzID)
     End Sub
@@ -601,6 +604,7 @@ Public Class PalettenManagerInventur
                 PalettenDataProvider.SaveInventur(_man, pal, ivBel, pos)
             Next
         Next
+        Return True
     End Function
 
     Public Sub ArchiveIvPaletten()
