@@ -110,14 +110,13 @@ Public Class PalettenManagerLager
       ' correction transfer.
       checkKorrekturUmbuchung(palette, zielLagerPlatzID, "IU", "")
 
-      If String.IsNullOrEmpty(palette.Versandeinheit) Then
-        _paletten.Add(palette)
-      End If
+      _paletten.Add(palette)
 
       PalettenConvertor.ToLagerPlatzBuchungen(_man, _lagerPlatzBuchungen, palette, lagerbewegungsart, "", zielLagerPlatzID, Me.Errors)
     Catch ex As Exception
-      ' Exceptions land in the pallet's Errors, not in the manager's Errors checked by Execute.
+      ' Exceptions land in the pallet's Errors and in the manager's Errors checked by Execute.
       Integration.Tools.LogError(ex, palette.Errors)
+      Integration.Tools.LogError(ex, Errors)
     End Try
   End Sub
 
@@ -201,7 +200,7 @@ Public Class PalettenManagerLager
       _kombelegManager.Execute(True)
       If _kombelegManager.Errors.NumberOfErrors > 0 Then Return False
 
-      ' Only split pallets without a Versandeinheit are in _paletten. Their number and year are
+      ' Split pallets in _paletten have no Versandeinheit yet. Their number and year are
       ' known only after the KomBelege have been executed, and the master pallet then takes over
       ' their location.
       For Each beleg As KomBeleg In _kombelegManager.KomBelege
@@ -304,7 +303,7 @@ Public Class PalettenManagerLager
       End If
 
       ' Runs inside the open transaction, before the commit.
-      MyBase.Execute()
+      If Not MyBase.Execute() Then Return False
       If doRollBack Then
         _man.MainDevice.GenericConnection.CommitTransaction()
         doRollBack = False
@@ -312,6 +311,7 @@ Public Class PalettenManagerLager
       Return True
 
     Catch ex As Exception
+      doRollBack = False
       _man.MainDevice.GenericConnection.RollbackTransaction()
       Integration.Tools.LogError(ex, Errors)
       Return False
