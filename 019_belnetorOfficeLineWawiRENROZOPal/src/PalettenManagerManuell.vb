@@ -233,8 +233,9 @@ Partial Public Class PalettenManagerManuell
 			End If
 
 			Try
-				Dim cmd As System.Data.IDbCommand = SqlPaletten.ChargenwechselPrintSaveCommand(_man, used_chargen, generated_charge, versandeinheit, belegjahr)
-				cmd.ExecuteNonQuery()
+				Using cmd As System.Data.IDbCommand = SqlPaletten.ChargenwechselPrintSaveCommand(_man, used_chargen, generated_charge, versandeinheit, belegjahr)
+					cmd.ExecuteNonQuery()
+				End Using
 
 			Catch ex As Exception
 				Throw ex
