@@ -24,9 +24,9 @@ Partial Public Class SqlPaletten
 
         ' Batches missing from palettePos.Chargen are set to quantity 0 rather than deleted,
         ' so their rows stay in the table. If Chargen is empty, no NOT IN filter is added and
-        ' every batch row for this Versandeinheit, BelegJahr and StID is zeroed.
+        ' every batch row for this Mandant, Versandeinheit, BelegJahr and StID is zeroed.
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", TABLE_PALETTENPOSCHARGEN)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
         stringBuilder.Append(" AND StID = @StId ")
 
         For Each charge In palettePos.Chargen
@@ -53,15 +53,15 @@ Partial Public Class SqlPaletten
     End Function
 
     ''' <summary>
-    ''' In the print variant, rows are keyed only by DruckJobId, its sub ID (column ID) and
-    ''' StID, not by Versandeinheit or BelegJahr.
+    ''' In the print variant, rows are keyed only by Mandant, DruckJobId, its sub ID (column ID)
+    ''' and StID, not by Versandeinheit or BelegJahr.
     ''' </summary>
     Public Shared Function PalettePositionChargenUpdateNotExistingCommand(man As Mandant, palettePos As PalettePosition, druckJobId As Integer, druckJobIdSubID As Integer) As IGenericCommand
         Dim stringBuilder As New StringBuilder
         Dim chargenBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", TABLE_PALETTENPOSCHARGEN_PRINT)
-        stringBuilder.Append(" DruckJobId = @DruckJobId AND ID = @ID AND StID = @StID")
+        stringBuilder.Append(" Mandant = @Mandant AND DruckJobId = @DruckJobId AND ID = @ID AND StID = @StID")
 
         For Each charge In palettePos.Chargen
             If chargenBuilder.Length > 0 Then chargenBuilder.Append(", ")
@@ -90,7 +90,7 @@ Partial Public Class SqlPaletten
         Dim chargenBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", TABLE_PALETTENPOSCHARGEN_IV)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
         stringBuilder.Append(" AND StID = @StId AND ZaehllisteID = @ZaehllisteID AND Position = @Position")
 
         For Each charge In palettePos.Chargen
@@ -129,7 +129,7 @@ Partial Public Class SqlPaletten
         End If
 
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", tableName)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
         stringBuilder.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
 
         ' Only positions of Erfassungsart Artikel are also filtered by BelPosStId. The
@@ -170,7 +170,7 @@ Partial Public Class SqlPaletten
         Dim chargenBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", TABLE_PALETTENPOSCHARGEN_KOM)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
         stringBuilder.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
 
         For Each charge In palettePos.Chargen
@@ -203,7 +203,7 @@ Partial Public Class SqlPaletten
         Dim chargenBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", TABLE_PALETTENPOSCHARGEN_LAGER)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
         stringBuilder.Append(" AND StID = @StId AND BuchungsId = @BuchungsId ")
 
         For Each charge In palettePos.Chargen
@@ -234,7 +234,7 @@ Partial Public Class SqlPaletten
         Dim chargenBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("UPDATE {0} SET Menge = 0 WHERE", TABLE_PALETTENPOSCHARGEN_PPS)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr ")
         stringBuilder.Append(" AND StID = @StId AND RueckmeldungID = @RueckmeldungID ")
 
         For Each charge In palettePos.Chargen
@@ -509,7 +509,7 @@ Partial Public Class SqlPaletten
 
     ''' <summary>
     ''' Serial numbers missing from palettePos.Seriennummern are deleted, unlike batches, which
-    ''' are only zeroed. With an empty list, every serial row for this Versandeinheit, BelegJahr
+    ''' are only zeroed. With an empty list, every serial row for this Mandant, Versandeinheit, BelegJahr
     ''' and StID is deleted. Example: with S1, S2 and S3 stored and a list holding only S1, S2
     ''' and S3 are removed.
     ''' </summary>
@@ -518,7 +518,7 @@ Partial Public Class SqlPaletten
         Dim seriennummerBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("DELETE FROM {0} WHERE", TABLE_PALETTENPOSSERIENNR)
-        stringBuilder.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
+        stringBuilder.Append(" Mandant = @Mandant AND Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
         stringBuilder.Append(" AND StID = @StId ")
 
         For Each seriennummer In palettePos.Seriennummern
@@ -542,15 +542,15 @@ Partial Public Class SqlPaletten
     End Function
 
     ''' <summary>
-    ''' In the print variant, deletion is keyed only by DruckJobId, its sub ID (column ID) and
-    ''' StID.
+    ''' In the print variant, deletion is keyed only by Mandant, DruckJobId, its sub ID (column ID)
+    ''' and StID.
     ''' </summary>
     Public Shared Function PalettePositionSerienNrDeleteNotExistingCommand(man As Mandant, palettePos As PalettePosition, druckJobId As Integer, druckJobIdSubID As Integer) As IGenericCommand
         Dim stringBuilder As New StringBuilder
         Dim seriennummerBuilder As New StringBuilder
 
         stringBuilder.AppendFormat("DELETE FROM {0} WHERE", TABLE_PALETTENPOSSERIENNR_PRINT)
-        stringBuilder.Append(" DruckJobId = @DruckJobId AND ID = @ID AND StID = @StID")
+        stringBuilder.Append(" Mandant = @Mandant AND DruckJobId = @DruckJobId AND ID = @ID AND StID = @StID")
 
         For Each seriennummer In palettePos.Seriennummern
             If seriennummerBuilder.Length > 0 Then seriennummerBuilder.Append(", ")
