@@ -22,7 +22,7 @@ Partial Public Class SqlPaletten
     Dim sbWhere As New StringBuilder()
 
     ' The statement deletes by key alone; only the serial-number list appended below narrows it.
-    sb.AppendFormat("DELETE FROM {0} WHERE", TABLE_PALETTENPOSSERIENNR_IV)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", TABLE_PALETTENPOSSERIENNR_IV)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId AND ZaehllisteID = @ZaehllisteID AND Position = @Position")
 
@@ -70,7 +70,7 @@ Partial Public Class SqlPaletten
       tablename = TABLE_PALETTENPOSSERIENNR_VK
     End If
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
     ' BelPosStId is a key only for 4000. The parameter below is appended under the same condition,
@@ -117,7 +117,7 @@ Partial Public Class SqlPaletten
     Dim tablename As String
     tablename = TABLE_PALETTENPOSSERIENNR_KOM
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
 
@@ -157,7 +157,7 @@ Partial Public Class SqlPaletten
     Dim tablename As String
     tablename = TABLE_PALETTENPOSSERIENNR_LAGER
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId AND BuchungsId = @BuchungsId ")
 
@@ -195,7 +195,7 @@ Partial Public Class SqlPaletten
     Dim tablename As String
     tablename = TABLE_PALETTENPOSSERIENNR_KOM
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId AND RueckmeldungID = @RueckmeldungID ")
 
@@ -235,7 +235,7 @@ Partial Public Class SqlPaletten
     Dim tablename As String
     tablename = TABLE_PALETTENPOSCOLLIS
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId ")
 
@@ -275,7 +275,7 @@ Partial Public Class SqlPaletten
       tablename = TABLE_PALETTENPOSCOLLIS_VK
     End If
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
     If belPos.Erfassungsart = 4000 Then
@@ -320,7 +320,7 @@ Partial Public Class SqlPaletten
     Dim tablename As String
     tablename = TABLE_PALETTENPOSCOLLISCHARGEN
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId ")
 
@@ -357,9 +357,9 @@ Partial Public Class SqlPaletten
       tablename = TABLE_PALETTENPOSCOLLISCHARGEN_VK
     End If
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
-    sb.Append(" AND StID = @StId ")
+    sb.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
 
     For Each posColli As Colli In palettePos.Collis
       If sbWhere.Length > 0 Then
@@ -393,7 +393,7 @@ Partial Public Class SqlPaletten
     Dim tablename As String
     tablename = TABLE_PALETTENPOSCOLLISCHARGEN
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
     sb.Append(" AND StID = @StId ")
     sb.Append(" AND ColliID = @ColliID ")
@@ -436,9 +436,9 @@ Partial Public Class SqlPaletten
       tablename = TABLE_PALETTENPOSCOLLISCHARGEN_VK
     End If
 
-    sb.AppendFormat("DELETE FROM {0} WHERE", tablename)
+    sb.AppendFormat("DELETE FROM {0} WHERE Mandant = @Mandant AND", tablename)
     sb.Append(" Versandeinheit = @Versandeinheit AND BelegJahr = @BelegJahr")
-    sb.Append(" AND StID = @StId ")
+    sb.Append(" AND StID = @StId AND BelId = @BelID AND BelPosID = @BelPosID ")
     sb.Append(" AND ColliID = @ColliID ")
 
     For Each colliCharge As Charge In colli.Chargen
