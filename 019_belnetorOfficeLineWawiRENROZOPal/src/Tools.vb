@@ -36,16 +36,19 @@ Module Tools
     ''' Returns False when the semaphore could not be acquired.
     ''' </summary>
     Public Function LockSemaphore(ByVal man As Renlarex.OfficeLine.Engine.Mandant,
-                                  ByVal semaphore As Semaphore, ByVal name As String, ByVal atom As String,
+                                  ByRef semaphore As Semaphore, ByVal name As String, ByVal atom As String,
                                   Optional ByVal nMode As SemaphoreLockMode = CType(0, SemaphoreLockMode), Optional ByVal retry As Boolean = True) As Boolean
 
         semaphore = man.MultiUserServiceMain.AquireSemaphore(name, atom, nMode)
 
         If retry = True Then
-            While semaphore.Failed
-                Return False
+            ' retry waits up to 2 seconds for the semaphore, trying again every 100 ms.
+            Dim bis As Date = Date.Now.AddSeconds(2)
+            While semaphore.Failed AndAlso Date.Now < bis
+                Threading.Thread.Sleep(100)
+                semaphore.Retry()
             End While
-            Return True
+            Return Not semaphore.Failed
         Else
             Return Not semaphore.Failed
         End If
