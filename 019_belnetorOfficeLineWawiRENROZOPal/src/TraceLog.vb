@@ -15,7 +15,7 @@ Public Class TraceLog
 
           ' An assembly name "Foo.Bar.Baz" gives the logger names "Foo" and "Bar.Baz".
           Dim assemblyParts As String() = assemblyName.Split("."c)
-          If assemblyParts.Any Then
+          If assemblyParts.Length > 1 Then
             Dim firstName As String = assemblyParts(0)
             Dim secondName As String = assemblyName.Substring(firstName.Length + 1)
 
