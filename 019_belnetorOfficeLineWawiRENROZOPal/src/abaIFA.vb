@@ -28,7 +28,7 @@ Public Class abaIFA
     Private _silentMode As Boolean = True
 
     ''' <summary>
-    ''' Components of the order, kept across calls until the object is discarded.
+    ''' Components of the order, kept until the next MaterialEntnahme call reloads them.
     ''' </summary>
     Private _stuecklisten As Collection = New Collection
 
@@ -42,7 +42,7 @@ Public Class abaIFA
     Private _vkpOs As BelegPosition
 
     ''' <summary>
-    ''' Base quantity of the order as read in Init.
+    ''' Remaining base quantity of the order, read in Init and lowered by each completion.
     ''' </summary>
     Private _hauptMenge As Decimal
     Private _ausfuerMenge As Decimal
@@ -86,7 +86,7 @@ Public Class abaIFA
         _silentMode = silentMode
         _errors = errors
 
-        Return False
+        Return True
     End Function
 
     Public Function Init(faBelID As Integer, mitStuecklisten As Boolean, mitUnterbaugruppen As Boolean) As Boolean
@@ -187,6 +187,8 @@ Public Class abaIFA
                 Else
                     ' No matching order row: Init returns False and no component list is loaded.
                     Errors.AppendError(5006, StringHelper.ReplaceParameters("$1 '$2' konnte nicht initialisiert werden.", "Object", "abaInterneFA"))
+                    rs.Close()
+                    rs.Dispose()
                     Exit Function
                 End If
                 rs.Close()
@@ -338,6 +340,7 @@ Public Class abaIFA
                     bezug = ConversionHelper.ToDecimal(_man.MainDevice.Lookup.GetValue("UmrechnungsFaktorLME", "ELBELORArtikel", sqlfap.ToString, 0))
                     Dim nks As Int16 = ConversionHelper.ToInt16(_man.MainDevice.Lookup.GetValue("DezimalstellenLager", "ELBELORArtikel", sqlfap.ToString, 0))
                     If bezug = 0 Then bezug = 1
+                    wemenge = ArtikelMengen.Transform(_pos.MengeBasis, bezug, False, nks, 0)
 
                     ' Interner Fertigungsauftrag umgerechnet in ganzzahlig Palettenfertigungsauftrag-ID
                     interneFaBelID = InternerFA2PalettenFAID(_belID)
@@ -355,11 +358,12 @@ Public Class abaIFA
                 lagerzugang = Nothing
             End If
 
+            If Fertigmeldung Then
             ' InternerFA anpassen
             Dim sqLagerzugangeuerfassung As New System.Text.StringBuilder
             sqLagerzugangeuerfassung.Append("UPDATE KHKIFAuftraegeStuecklisten SET ")
             ' Str formats the number with a point as decimal separator whatever the culture, so
-            ' the SQL literal stays valid. Remaining components are recomputed from the Init
+            ' the SQL literal stays valid. Remaining components are recomputed from the remaining
             ' quantity: order 100, pallet 40, MengeFaktor 2.5 gives (100 - 40) * 2.5 = 150.
             sqLagerzugangeuerfassung.AppendFormat("MengeBasis= ({0} * (KHKIFAuftraegeStuecklisten.MengeFaktor))", Str((_hauptMenge - _pos.MengeBasis)))
             sqLagerzugangeuerfassung.AppendFormat(" WHERE Mandant={0} And BelId={1}", _man.Id, _belID)
@@ -367,11 +371,13 @@ Public Class abaIFA
 
             sqLagerzugangeuerfassung = New System.Text.StringBuilder
             sqLagerzugangeuerfassung.Append("UPDATE KHKIFAuftraege SET ")
-            ' _hauptMenge is read once in Init and never lowered in this class, so each call
-            ' computes the remainder from the quantity loaded in Init, not from earlier calls.
+            ' _hauptMenge is read in Init and lowered after each completion, so each call
+            ' computes the remainder from the quantity left by earlier calls.
             sqLagerzugangeuerfassung.AppendFormat("MengeBasis= ({0})", Str((_hauptMenge - _pos.MengeBasis)))
             sqLagerzugangeuerfassung.AppendFormat(" WHERE Mandant={0} And BelId={1}", _man.Id, _belID)
             _man.MainDevice.GenericConnection.ExecuteNonQuery(sqLagerzugangeuerfassung.ToString)
+            _hauptMenge = _hauptMenge - _pos.MengeBasis
+            End If
         Catch ex As Exception
             Dim errorText As String
 
@@ -427,8 +433,8 @@ Public Class abaIFA
 
             _vkpOs = New BelegPosition(_vkbEleg)
 
-            ' _stuecklisten is not cleared, so an article already loaded by Init has this call's
-            ' factor added to its existing MengeFaktor rather than replacing it.
+            ' _stuecklisten is cleared, so each call loads only this pallet's components.
+            _stuecklisten = New Collection
             FillStueckliste(pal.MaschinenNummer, pal.Herstellungsdatum, mitUnterbaugruppen)
 
             If Not SaveLagerEntnahme() Then Exit Function
@@ -477,9 +483,9 @@ Public Class abaIFA
 
     Public Function Gesamtfertigmeldung(pal As Palette, mitUnterbaugruppen As Boolean, useOwnStatus As Boolean) As Boolean
         Dim result As Boolean = Fertigmeldung(pal)
-        ' And does not short-circuit, so the material withdrawal runs even when the completion
-        ' posting failed; the result is True only if both succeed.
-        result = result And MaterialEntnahme(pal, mitUnterbaugruppen)
+        ' AndAlso short-circuits, so the material withdrawal runs only when the completion
+        ' posting succeeded; the result is True only if both succeed.
+        result = result AndAlso MaterialEntnahme(pal, mitUnterbaugruppen)
         Return result
     End Function
 
@@ -628,12 +634,9 @@ Public Class abaIFA
         While Not rs.EOF
             If ConversionHelper.ToInt16(rs.Item("Stuecklistentyp")) = 2 Then
                 ' Sub-assemblies are expanded recursively with multiplied factors: assembly factor
-                ' 2 and element Menge 3 give 6. The assembly itself is still added below if it is
-                ' stock-managed.
+                ' 2 and element Menge 3 give 6. The assembly itself is not added.
                 Stueckliste(ConversionHelper.ToString(rs.Item("Element")), Decimal.Multiply(mengeFakHaupt, ConversionHelper.ToDecimal(rs.Item("Menge"))), arbeitsplatz, herstellungsdatum)
-            End If
-
-            If ConversionHelper.ToBoolean(rs.Item("Lagerfuehrung")) Then
+            ElseIf ConversionHelper.ToBoolean(rs.Item("Lagerfuehrung")) Then
                 AddStckToColl(rs, ConversionHelper.ToString(rs.Item("Element")), ConversionHelper.ToInt32(rs.Item("Auspr")), Decimal.Multiply(mengeFakHaupt, ConversionHelper.ToDecimal(rs.Item("Menge"))), arbeitsplatz, herstellungsdatum)
             Else
                 ' Keine Lagerführung
@@ -755,6 +758,7 @@ Public Class abaIFA
                                             _man.MainDevice.GenericConnection.RollbackTransaction()
                                             tranactionActive = False
                                         End If
+                                        Exit Function
                                     End If
                                 Else
                                     ' A successful save can still report messages; they are copied
@@ -875,9 +879,8 @@ Public Class abaIFA
                         Next
 
                         If Not isFound Then
-                            ' An unmatched batch replaces every earlier entry, and the new entry
-                            ' holds only this call's quantity, not the element's total MengeBasis.
-                            stck.Lagerplatz.Item(0).ChargenCollection = New ChargenEintragCollection()
+                            ' An unmatched batch gets a new entry beside the earlier ones,
+                            ' holding this call's quantity.
                             Dim eintrag As ChargenEintrag = New ChargenEintrag()
                             stck.Lagerplatz.Item(0).ChargenCollection.Add(eintrag)
                             eintrag.Charge = charge
@@ -918,14 +921,14 @@ Public Class abaIFA
             Return String.Empty
         End If
 
-        ' TOP 1 with BeginnDatum >= date and descending order picks the latest batch that started
-        ' on or after the production date for this workstation.
+        ' TOP 1 with BeginnDatum <= date and descending order picks the latest batch that started
+        ' on or before the production date for this workstation.
         Dim sql As String = "SELECT TOP 1 Charge FROM abaAktiveChargen WITH(ReadUncommitted)"
 
         Dim where As String = " Mandant = " & _man.Id
         where &= " AND Artikelnummer = " & SqlStrings.ToSqlString(artikelnummer)
         where &= " AND Arbeitsplatz = " & SqlStrings.ToSqlString(arbeitsplatz)
-        where &= " AND BeginnDatum >= " & DateTimeHelper.DateToAdo(herstellungsdatum, True)
+        where &= " AND BeginnDatum <= " & DateTimeHelper.DateToAdo(herstellungsdatum, True)
 
         sql &= " WHERE " & where
         sql &= " ORDER BY BeginnDatum DESC"
