@@ -573,7 +573,7 @@ Public Class GARRITIXHandler
                             ' Paletten-Zuordnung "manuell" bestätigen
                             If belPos.GARRITIXProperties.ExistParameter("belnetorPaletten") Then
                                 Dim pals As PalettenCollection = CType(belPos.GARRITIXProperties.ObjectValues("belnetorPaletten"), PalettenCollection)
-                                If pals IsNot Nothing OrElse pals.Count = 0 Then
+                                If pals Is Nothing OrElse pals.Count = 0 Then
                                     palRefs.IstManuell = True
                                 End If
                             End If
@@ -599,7 +599,7 @@ Public Class GARRITIXHandler
                 ' Paletten-Zuordnung "manuell" bestätigen
                 If stueckliste.GARRITIXProperties.ExistParameter("belnetorPaletten") Then
                     Dim pals As PalettenCollection = CType(stueckliste.GARRITIXProperties.ObjectValues("belnetorPaletten"), PalettenCollection)
-                    If pals IsNot Nothing OrElse pals.Count = 0 Then
+                    If pals Is Nothing OrElse pals.Count = 0 Then
                         palRefs.IstManuell = True
                     End If
                 End If
