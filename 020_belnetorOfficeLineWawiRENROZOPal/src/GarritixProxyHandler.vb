@@ -344,7 +344,7 @@ Public Class GarritixProxyHandler
         Next
 
         ' In the Leer case this replaces the collection set above with another empty one.
-        If references Is Nothing Then references = New PalettePosReferenceCollection
+        If references Is Nothing Then references = New PalettePosReferenceCollection With {.IstManuell = istManuell}
         pos.GARRITIXProperties.ObjectValues(Pkey) = references
 
         If references IsNot Nothing Then
