@@ -661,6 +661,7 @@ Public Class ArtikelRM
         mengebasis = Decimal.Round(mengebasis, Me._nksBasis)
         Me.ResetMenge()
         Me.LagerPosition.MengeBasis += mengebasis
+        recalcMenge()
     End Sub
 
     Public Sub SetMenge(ByVal charge As ChargenEintrag)
