@@ -11,13 +11,13 @@ Public Class ArtikelRMData
         Dim cmd As IGenericCommand = getSelectCommand(man, artikel, auspraegungId, platzId, dateFrom, dateTo, artikelRm.ProposeFaAllLager)
         Using reader As IGenericReader = cmd.ExecuteReader
             Dim artikelRm1 As ArtikelRM = Nothing
-            ' Rows arrive sorted by RueckmeldungId, so all rows of one posting are adjacent. A
-            ' new ArtikelRM starts only when the id changes. Further rows of the same posting
-            ' only add batches.
+            ' Rows arrive sorted by RueckmeldungId and PlatzId, so all rows of one posting and place
+            ' are adjacent. A new ArtikelRM starts only when the id or the place changes. Further
+            ' rows of the same posting and place only add batches.
             Do While reader.Read
                 If artikelRm1 Is Nothing Then
                     artikelRm1 = initNewArtikelRm(reader, list, artikelRm)
-                ElseIf artikelRm1.RueckmeldungId <> ConversionHelper.ToInt32(reader("RueckmeldungId")) Then
+                ElseIf artikelRm1.RueckmeldungId <> ConversionHelper.ToInt32(reader("RueckmeldungId")) OrElse artikelRm1.LagerPosition.PlatzHandle <> ConversionHelper.ToInt32(reader("PlatzId")) Then
                     artikelRm1 = initNewArtikelRm(reader, list, artikelRm)
                 End If
                 ' The batch table is left-joined, so postings without batches give one row
@@ -34,7 +34,7 @@ Public Class ArtikelRMData
     End Function
 
     ''' <summary>
-    ''' The storage place and quantity come from the first row read for a posting.
+    ''' The storage place and quantity come from the first row read for a posting and place.
     ''' </summary>
     Private Shared Function initNewArtikelRm(ByVal reader As IGenericReader, ByVal list As ArtikelRMList, ByVal artikelRm As RENROZO.PPS.ArtikelRueckmeldung) As ArtikelRM
         Dim newArtikelRm As New ArtikelRM(artikelRm.DezimalstellenBasis, artikelRm.DezimalstellenLager, artikelRm.UmrechnungsfaktorLME)
@@ -79,7 +79,7 @@ Public Class ArtikelRMData
         ' Both bounds are inclusive, and the time of day counts.
         sqlsb.Append(" AND r.DatumZeitstart >= CONVERT(datetime, @dateFrom)")
         sqlsb.Append(" AND r.DatumZeitstart <= CONVERT(datetime, @dateTo)")
-        sqlsb.Append(" order by r.RueckmeldungId desc ")
+        sqlsb.Append(" order by r.RueckmeldungId desc, rl.PlatzId ")
 
         Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sqlsb.ToString)
         cmd.AppendInParameter("Mandant", GetType(Int16), man.Id)
