@@ -62,7 +62,7 @@ Public Class ArtikelRMList
                     substructVsCharge(vs, x)
                 End Sub)
         Else
-            For Each i In Me.Where(Function(x) x.RueckmeldungTyp = ArtikelRM.RueckmeldungTypEnum.Verschrottung And x.DatumZeitStart <= vs.DatumZeitStart)
+            For Each i In Me.Where(Function(x) x.RueckmeldungTyp = 2 And x.DatumZeitStart <= vs.DatumZeitStart)
                 ' The smaller quantity is subtracted from the larger and then set to zero, e.g. 10
                 ' against 4 leaves 6 and 0.
                 If i.LagerPosition.Menge >= vs.LagerPosition.Menge Then
@@ -80,7 +80,7 @@ Public Class ArtikelRMList
 
     Private Sub substructVsCharge(ByVal vs As ArtikelRM, ByVal vsCharge As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag)
         'ArtikelRM muss verrechnet werden
-        For Each i In Me.Where(Function(x) x.RueckmeldungTyp = ArtikelRM.RueckmeldungTypEnum.Verschrottung And x.DatumZeitStart <= vs.DatumZeitStart And x.ContainsCharge(vsCharge.Charge))
+        For Each i In Me.Where(Function(x) x.RueckmeldungTyp = 2 And x.DatumZeitStart <= vs.DatumZeitStart And x.ContainsCharge(vsCharge.Charge))
             Dim iCharge = i.LagerPosition.ChargenCollection.First(Function(x) x.Charge.ToLower = vsCharge.Charge.ToLower)
             If iCharge.Menge >= vsCharge.Menge Then
                 iCharge.Menge -= vsCharge.Menge
