@@ -371,7 +371,7 @@ Public Class ArtikelRueckmeldung
         ' Only the amount is passed on, since both directions of correction give a positive
         ' position.
         result.MengeBasis = Math.Abs(MengeBasisRM)
-        result.Menge = ArtikelMengen.Transform(result.MengeBasis, UmrechnungsfaktorLME, True, DezimalstellenLager, 0)
+        result.Menge = ArtikelMengen.Transform(result.MengeBasis, UmrechnungsfaktorLME, False, DezimalstellenLager, 0)
         result.ChargenCollection = New ChargenEintragCollection
         'Serien werden mit kopiert
         result.SeriennummernEintraege = New SeriennummernEintragCollection
