@@ -19,6 +19,7 @@ Public Class AutoFaZusammenfassen
     Private _faList As New List(Of Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg)
 
     Private _faSemaphore As Renlarex.Core.MultiUser.Semaphore
+    Private _sumFehler As Boolean
 
 
     Public ReadOnly Property Man() As Renlarex.OfficeLine.Engine.Mandant
@@ -101,7 +102,7 @@ Public Class AutoFaZusammenfassen
             SumFAs4Zusammenfassen()
 
             ' Alte Aufträge nach dem Zusammenfassen löschen
-            If AlteFaLoeschen Then
+            If AlteFaLoeschen AndAlso Not _sumFehler Then
                 ' Deletion covers every collected order, not only those that were marked while
                 ' merging.
                 For Each fa As Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg In _faList
@@ -124,14 +125,16 @@ Public Class AutoFaZusammenfassen
         Dim nxAusprHnd As Long = Nothing
         Dim nxVariante As String = ""
         Dim listCount As Integer = 1
+        Dim zusammengefasst As New List(Of Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg)
+        _sumFehler = False
         Try
             ' Schleife über Fertigungsaufträge in faList
             For Each fa As Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg In _faList
-                ' listCount starts at 1 and grows once per marked order. Once it reaches the
-                ' list size, the remaining orders are skipped. Example: three orders share one
-                ' key, so the first pass marks 3, listCount becomes 4, and the next two passes
+                ' listCount starts at 1 and grows once per marked order. Orders that already
+                ' belonged to an earlier group are skipped. Example: three orders share one
+                ' key, so the first pass marks 3, and the next two passes
                 ' are skipped.
-                If listCount >= _faList.Count Then Continue For
+                If zusammengefasst.Contains(fa) Then Continue For
 
                 ' Variablen für nächsten Fertigungsauftrag laden
                 nxArtNr = fa.Artikelnummer
@@ -153,6 +156,7 @@ Public Class AutoFaZusammenfassen
                     If sa.AuspraegungsHandle <> nxAusprHnd Then Continue For
                     ' keine gleiche Variante -> weiter 
                     If sa.Variante <> nxVariante Then Continue For
+                    zusammengefasst.Add(sa)
                     ' Gleiche Fertigungsaufträge markieren -> wird eingelastet 
                     For Each ff As abaFertigungsauftrag In afa.Fertigungsauftraege
                         ' Only orders from the collected list are selected. They are matched
@@ -169,6 +173,7 @@ Public Class AutoFaZusammenfassen
             Next
 
         Catch ex As Exception
+            _sumFehler = True
             LogError(ex, Errors)
         End Try
 
