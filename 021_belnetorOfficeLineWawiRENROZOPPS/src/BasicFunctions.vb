@@ -395,13 +395,15 @@ Public Class BasicFunctions
 		' Es wird geprüft ob eine Zeile für die Entnahme vorhanden ist
 		Dim sbSql As New Text.StringBuilder
 		' A single matching row in abaPpsFaBelegePositionenLager is enough. The match uses client,
-		' order, position and LagerplatzLeer only.
+		' order, position and LagerplatzLeer, and also the bin when platzID is not 0.
 		sbSql.Append("Mandant = @Mandant AND BelID = @BelID AND BelPosID = @BelPosID AND LagerplatzLeer = @LagerplatzLeer")
+		If platzID <> 0 Then sbSql.Append(" AND PlatzID = @PlatzID")
 
 		Dim sqlExists As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sbSql.ToString())
 		sqlExists.AppendInParameter("Mandant", GetType(Int16), man.Id)
 		sqlExists.AppendInParameter("BelID", GetType(Int32), faBelID)
 		sqlExists.AppendInParameter("BelPosID", GetType(Int32), faBelPosID)
+		If platzID <> 0 Then sqlExists.AppendInParameter("PlatzID", GetType(Int32), platzID)
 		' CShort turns True into -1 and False into 0, and these are the values compared with
 		' LagerplatzLeer.
 		sqlExists.AppendInParameter("LagerplatzLeer", GetType(Int16), CShort(lagerplatzLeer))
