@@ -218,6 +218,7 @@ Public Class ArtikelRueckmeldungSerienNr
         retVal.Parent = Parent
         retVal.BestandAktuell = BestandAktuell
         retVal.BestandAlt = BestandAlt
+        retVal.BestandAltBerechnet = BestandAltBerechnet
         retVal.BestandNeu = BestandNeu
         Return retVal
     End Function
@@ -376,6 +377,7 @@ Public Class ArtikelRueckmeldungCharge
         retVal.Parent = Parent
         retVal.BestandAktuell = BestandAktuell
         retVal.BestandAlt = BestandAlt
+        retVal.BestandAltBerechnet = BestandAltBerechnet
         retVal.BestandNeu = BestandNeu
         Return retVal
     End Function
