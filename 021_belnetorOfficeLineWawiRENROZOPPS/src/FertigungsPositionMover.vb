@@ -706,18 +706,11 @@ END_METH:
                 End If
 
                 If Not _excludeFa And _fa.Belege.Count > 0 Then
-                    For Each _subFa As Beleg In _fa.Belege
-                        If _exitProc Then
-                            Exit For
-                        End If
-
-                        If Not prepareFaBelege(_subFa) Then
-                            _exitProc = True
-                            Debug.Print(String.Format("Fertigungsauftrag '{0}' prüfen fehlgeschlagen.", _fa.BelegHandle.ToString()))
-                            errors.AppendError(25020, String.Format("Fertigungsauftrag '{0}' prüfen fehlgeschlagen.", _fa.BelegHandle.ToString()))
-                        End If
-
-                    Next
+                    If Not prepareFaBelege(_fa) Then
+                        _exitProc = True
+                        Debug.Print(String.Format("Fertigungsauftrag '{0}' prüfen fehlgeschlagen.", _fa.BelegHandle.ToString()))
+                        errors.AppendError(25020, String.Format("Fertigungsauftrag '{0}' prüfen fehlgeschlagen.", _fa.BelegHandle.ToString()))
+                    End If
                 End If
 
                 If _excludeFa Then
@@ -816,7 +809,7 @@ END_METH:
 
                         _isParentId = False
                         For Each _verursX As BelegVerursacher In _faChild.VerursacherCollection
-                            ' Matches the placeholders left by insertFaPosition. Each one gets
+                            ' Takes the first placeholder left by insertFaPosition. It gets
                             ' the copy's handle, and the copy's quantity when that differs.
                             If _verursX.VerursacherTyp = CType(70, DispositionBedarfsverursacher) And
                                _verursX.ReferenzHandle = _mainFa.BelegHandle And
@@ -824,15 +817,15 @@ END_METH:
 
                                 _isParentId = True
                                 If _verursX.Menge <> _faPosX.Menge Then
-                                    _verursX.Menge = _faPosX.Menge
-                                    ' A failing TransformMenge is ignored and MengeBasis keeps
-                                    ' its previous value.
+                                    ' A failing TransformMenge is ignored, and Menge and
+                                    ' MengeBasis keep their previous values.
                                     Try
                                         _verursX.MengeBasis = TransformMenge(_man,
                                                                 _faPosX.RessourceNummer,
                                                                 _faPosX.Menge,
                                                                 False
                                                             )
+                                        _verursX.Menge = _faPosX.Menge
                                     Catch ex As Exception
                                         'NOP
                                     End Try
@@ -843,6 +836,7 @@ END_METH:
                                 If Not _faChanged.Contains(_faChild) Then
                                     _faChanged.Add(_faChild)
                                 End If
+                                Exit For
                             End If
                         Next
                         ' No placeholder was found, so a new Verursacher entry links the
