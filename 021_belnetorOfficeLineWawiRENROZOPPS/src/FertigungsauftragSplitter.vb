@@ -246,7 +246,7 @@ Public Class FertigungsauftragSplitter
                         orderCount = ConversionHelper.ToInt16(FaBelegSource.Fertigungsmenge / factor)
                     End If
                     'OrderMenge
-                    orderMenge = factor
+                    orderMenge = Math.Min(factor, FaBelegSource.Fertigungsmenge)
                 Case abaPpsEnum.FertigungsauftragSplitModus.belnetorOrderSplitModusNumberDivides
                     'Teiler ist die Anzahl der FA, welche zu erzeugen sind
                     'Auftragsmenge
