@@ -126,7 +126,7 @@ Public Class GesamtFmRetrograd
         ' Sub-orders are checked recursively, each with a feedback built from its own IstMenge.
         If rmGes.MitUnterbaugruppenFertigmelden Then
             For Each faBel As Beleg In fa.Belege
-                artikelhelper = New ArtikelHelperOL(_man, fa.Artikelnummer, fa.AuspraegungsHandle, Errors)
+                artikelhelper = New ArtikelHelperOL(_man, faBel.Artikelnummer, faBel.AuspraegungsHandle, Errors)
                 Dim lagerpos As LagerPositionWithArtikel = New LagerPositionWithArtikel()
                 lagerpos.PlatzHandle = faBel.PlatzHandle
                 lagerpos.Menge = faBel.IstMenge
@@ -266,9 +266,10 @@ Public Class GesamtFmRetrograd
             Dim fa As New Beleg(_man)
             If Not fa.Load(faBelID) Then Throw New OfficeLineException(25020, fa.Errors.GetDescriptionSummary())
 
+            _rueckmeldungenToMark.Clear()
             Dim lagerPositionen As New Dictionary(Of Integer, LagerPositionWithArtikel)
-            ' The key is also passed to getGesamtFmDatum as the month. Here it is always 1.
-            lagerPositionen.Add(lagerPositionen.Count + 1, lagerPos)
+            ' The key is also passed to getGesamtFmDatum as the month. Here it is the current month.
+            lagerPositionen.Add(DateTime.Now.Month, lagerPos)
             fa.GarritixProperties.ObjectValues("belnetorLagerPositionen") = lagerPositionen
 
             ProcessGesamtFertigMeldung(fa, mitUnterbaugruppen, faBeenden)
@@ -301,7 +302,10 @@ Public Class GesamtFmRetrograd
                 _man.MainDevice.GenericConnection.BeginTransaction()
                 faBeleg.Recalc()
 
-                If Not faBeleg.Save() Then faBeleg.Errors.CopyTo(Errors)
+                If Not faBeleg.Save() Then
+                    faBeleg.Errors.CopyTo(Errors)
+                    Return
+                End If
                 ' Reload so that the feedback engine and the later restore work on the saved
                 ' state, not the cached one.
                 faBeleg.Load(faBeleg.BelegHandle)
@@ -338,8 +342,9 @@ Public Class GesamtFmRetrograd
                 If maType > 0 Then
                     rmGesamt.MaterialZugangArt = CType(maType, Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung.MaterialZugangArten)
                 End If
-                rmGesamt.Execute(False)
+                Dim gebucht As Boolean = rmGesamt.Execute(False)
                 If rmGesamt.Errors.Count > 0 Then rmGesamt.Errors.CopyTo(Errors)
+                If Not gebucht Then Continue For
 
                 ' This records the posted quantity in USER_IstMengeGesamtFM, which getNewLagerPos
                 ' subtracts on the next run.
@@ -539,6 +544,7 @@ Public Class GesamtFmRetrograd
     Private Function splitFertigungsauftrag(ByVal faBelID As Integer) As Beleg
         Dim fa As New Beleg(_man)
         fa.Initialize()
+        _rueckmeldungenToMark.Clear()
 
         If Not fa.Load(faBelID) Then Throw New OfficeLineException(25020, fa.Errors.GetDescriptionSummary())
         _artikelhelper = New ArtikelHelperOL(_man, fa.Artikelnummer, fa.AuspraegungsHandle, Errors)
@@ -562,9 +568,8 @@ Public Class GesamtFmRetrograd
 
                         x.Menge += reader.GetDecimal("Menge")
                         refreshBasismenge(x)
-                        ' Feedback IDs are collected for markRueckmeldungen. Entries are never
-                        ' removed, so on a range run this holds the IDs of every order this
-                        ' instance has processed.
+                        ' Feedback IDs are collected for markRueckmeldungen. The list is cleared
+                        ' for each order, so it holds only the IDs of the current order.
                         If Not _rueckmeldungenToMark.ContainsKey(reader.GetInt32("RueckmeldungID")) Then _rueckmeldungenToMark.Add(reader.GetInt32("RueckmeldungID"), reader.GetInt32("RueckmeldungID"))
                     End While
                 End Using
