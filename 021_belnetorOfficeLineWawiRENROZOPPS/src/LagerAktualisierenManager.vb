@@ -153,6 +153,8 @@ Public Class LagerAktualisierenManager
         If artikelRueckmeldungen Is Nothing OrElse artikelRueckmeldungen.Count = 0 Then Return
         Me.Errors.Clear()
         Me.Rueckmeldungen.Clear()
+        Me.Lagerplatzbuchungen.Clear()
+        _historieNummern.Clear()
         _faBelege = New Dictionary(Of Integer, Beleg)()
 
         Try
