@@ -33,7 +33,7 @@ Public Class SqlPps
         sb.Append("              WHERE ELBELORPpsFaBelege.Mandant = KHKIFAuftraege.Mandant")
         ' Only the first 4096 characters of the memo are searched, because of the
         ' varchar(4096) conversion.
-        sb.Append("   			   AND CONVERT(varchar(4096), ELBELORPpsFaBelege.Memo) LIKE '%Interner FA #' + CONVERT(varchar(100), KHKIFAuftraege.BelID) + '%')")
+        sb.Append("   			   AND CONVERT(varchar(4096), ELBELORPpsFaBelege.Memo) + ' ' LIKE '%Interner FA #' + CONVERT(varchar(100), KHKIFAuftraege.BelID) + '[^0-9]%')")
 
         ' Keeps only orders whose article and variant both have a resource list header.
         If nurArtikelMitRessListe Then
