@@ -339,6 +339,7 @@ Public Class ArtikelFaTerminierungsZeiten
   Private _pufferzeitNachArtikel As Int16
   Private _wiederbeschaffungszeit As Int16
   Private _wiederbeschaffungszeitProMenge As Decimal
+  Private _manPropPufferInWiederbeschaffungszeit As Boolean
 
   Private _collectionKey As Integer
 
@@ -423,7 +424,10 @@ Public Class ArtikelFaTerminierungsZeiten
         Get
             ' Example: buffer before 2, replenishment 5, buffer after 1 gives 8. In the
             ' per-quantity case, _wiederbeschaffungszeit already contains the client buffers,
-            ' so these are added on top.
+            ' so only the article buffers are added on top.
+            If _manPropPufferInWiederbeschaffungszeit Then
+                Return _pufferzeitVorArtikel + _wiederbeschaffungszeit + _pufferzeitNachArtikel
+            End If
             Return PufferzeitVorUse + _wiederbeschaffungszeit + PufferzeitNachUse
         End Get
     End Property
@@ -506,6 +510,7 @@ Public Class ArtikelFaTerminierungsZeiten
             ' Only the client buffers are added here, not the article buffers. Example: 10 + 1
             ' + 1 = 12.
             neueWiederbeschaffungszeit = neueWiederbeschaffungszeit + (_pufferzeitVorManProp + _pufferzeitNachManProp)
+            _manPropPufferInWiederbeschaffungszeit = True
 
             ' Rounds up any fraction: 10.4 becomes 11, while 12.0 stays 12. Convert.ToInt16
             ' throws OverflowException above 32767.
