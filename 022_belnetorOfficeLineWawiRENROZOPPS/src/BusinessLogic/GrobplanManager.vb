@@ -354,11 +354,11 @@ Namespace BusinessLogic
                                           .Artikelnummer = grobplanApArtikelIntervallFa.Parent.Parent.Artikelnummer,
                                           .AuspraegungsHandle = grobplanApArtikelIntervallFa.Parent.Parent.AuspraegungId
                                          }
-      faBeleg.Variante = RessourcenTools.VarianteMenge(Man, faBeleg.Artikelnummer, grobplanApArtikelIntervallFa.Fertigungsmenge)
+      faBeleg.Variante = RessourcenTools.VarianteMenge(Man, faBeleg.Artikelnummer, fertigungsmenge)
 
       ' The variant restricted to the item's characteristic replaces the quantity-based variant,
       ' but only when it is not blank and differs from it.
-      Dim varianteOnlyWithItem As String = RessourcenTools.VarianteMenge(Man, faBeleg.Artikelnummer, grobplanApArtikelIntervallFa.Fertigungsmenge, faBeleg.AuspraegungsHandle, True)
+      Dim varianteOnlyWithItem As String = RessourcenTools.VarianteMenge(Man, faBeleg.Artikelnummer, fertigungsmenge, faBeleg.AuspraegungsHandle, True)
       If Not String.IsNullOrWhiteSpace(varianteOnlyWithItem) AndAlso varianteOnlyWithItem <> faBeleg.Variante Then faBeleg.Variante = varianteOnlyWithItem
 
       Dim where As String = String.Format("Mandant = {0} AND Artikelnummer = {1}", Man.Id, SqlStrings.ToSqlString(faBeleg.Artikelnummer))
