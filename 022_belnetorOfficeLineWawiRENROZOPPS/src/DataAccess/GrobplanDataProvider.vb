@@ -198,7 +198,7 @@ Namespace DataAccess
         ' Each interval is saved by its own command. An exception stops the loop, and intervals
         ' saved before it are not rolled back here.
         For Each kw In kalenderWochen
-          GrobplanSql.SaveKalenderwocheCommand(man, kw).ExecuteReader()
+          GrobplanSql.SaveKalenderwocheCommand(man, kw).ExecuteReader().Dispose()
         Next
       Catch ex As Exception
         Throw
@@ -208,14 +208,14 @@ Namespace DataAccess
     Friend Shared Sub SaveKalenderwochen(man As Mandant, kalenderWochen As belnetor.OfficeLine.Wawi.RENROZO.PPS.Grobplan.Entity.GrobplanGrundproduktion.GrobplanIntervallGrundproduktionCollection)
       Try
         For Each kw In kalenderWochen
-          GrobplanSql.SaveKalenderwocheCommand(man, kw).ExecuteReader()
+          GrobplanSql.SaveKalenderwocheCommand(man, kw).ExecuteReader().Dispose()
 
           'remove all APs for this KW in db
           GrobplanSql.DeleteKalenderwocheApCommand(man, kw).ExecuteNonQuery()
 
           'insert Aps (de)selected for Industrie (Grobplanindustrie is using the same values)
           For Each ap In kw.GrobplanIntervallGrundproduktionApIndustrieCollection
-            GrobplanSql.SaveKalenderwocheApCommand(man, ap).ExecuteReader()
+            GrobplanSql.SaveKalenderwocheApCommand(man, ap).ExecuteReader().Dispose()
           Next
         Next
       Catch ex As Exception
@@ -226,7 +226,7 @@ Namespace DataAccess
     Friend Shared Sub SaveReihenfolge(ByVal man As Mandant, ByVal grobplanApArtikelIntervall As GrobplanApArtikelIntervall)
       Try
         For Each grobplanApArtikelIntervallFa In grobplanApArtikelIntervall.GrobplanApArtikelIntervallFaCollection
-          GrobplanSql.SaveReihenfolgeCommand(man, grobplanApArtikelIntervallFa).ExecuteReader()
+          GrobplanSql.SaveReihenfolgeCommand(man, grobplanApArtikelIntervallFa).ExecuteReader().Dispose()
           ' Reihenfolge is taken over only after its command ran. On an exception, the remaining
           ' orders keep Reihenfolge <> ReihenfolgeNeu.
           grobplanApArtikelIntervallFa.Reihenfolge = grobplanApArtikelIntervallFa.ReihenfolgeNeu
