@@ -22,6 +22,7 @@ Namespace Entity.Grobplan
 
         Private _intervall As GrobplanIntervall
         Private _memo As String
+        Private _memoGeladen As Boolean
         Private _collectionKey As Date
 
         Private _grobplanApArtikelIntervallFaCollection As GrobplanApArtikelIntervallFaCollection
@@ -105,11 +106,12 @@ Namespace Entity.Grobplan
         Public Property Memo() As String
             Get
 
-                ' Looked up only while empty, so assigning an empty string reloads the stored memo
-                ' on the next read. The lookup uses only the interval date, so every article in
+                ' Looked up once, on the first read unless a value was assigned before. The lookup
+                ' uses only the interval date, so every article in
                 ' the same interval gets the same stored memo.
-                If String.IsNullOrEmpty(_memo) Then
+                If Not _memoGeladen Then
                     _memo = GrobplanDataProvider.LookupGrobplanMemo(Parent.Parent.Man, Me.Intervall.Intervall)
+                    _memoGeladen = True
                 End If
 
                 Return _memo
@@ -117,6 +119,7 @@ Namespace Entity.Grobplan
             End Get
             Set(ByVal value As String)
                 _memo = value
+                _memoGeladen = True
             End Set
         End Property
 
