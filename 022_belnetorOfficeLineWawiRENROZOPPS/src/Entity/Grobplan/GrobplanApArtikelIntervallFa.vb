@@ -399,7 +399,7 @@ Namespace Entity.Grobplan
             ' Uses the stock-unit quantity. For example, Stueckzeit 2, factor 10 and 500 units
             ' give 2 / 10 * 500 = 100 for this line.
             Dim kapazitaetBen As Decimal = stueckzeit / umrechnungsfaktor * FertigungsmengeFaMengeneinheit
-            kapazitaetBen -= ruestzeit
+            kapazitaetBen += ruestzeit
 
             Return kapazitaetBen
 
