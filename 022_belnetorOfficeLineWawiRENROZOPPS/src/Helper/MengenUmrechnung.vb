@@ -292,7 +292,7 @@ Namespace Helper
 			If _umrechnungsfaktorGrobplan = 0 Then Return Decimal.Zero
 			' Double rounding to even on midpoints. The tenant's planning decimal places must be
 			' within 0 to 15, or Math.Round throws ArgumentOutOfRangeException.
-			Return Math.Round(Convert.ToDouble(menge) * _umrechnungsfaktorGrobplan, _dezimalstellenGrobplan)
+			Return Math.Round(Convert.ToDouble(menge) / _umrechnungsfaktorGrobplan, _dezimalstellenGrobplan)
 		End Function
 		''' <summary>
 		''' Umrechnung von Basismenge in Gewicht
@@ -484,7 +484,7 @@ Namespace Helper
 
 				Case GrobplanEnum.GrobplanMengenart.GewichtTonnen
 					If _gewichtLagermenge <> 0D Then
-						Dim mengeLagermengeneinheit = menge / 1000 / _gewichtLagermenge
+						Dim mengeLagermengeneinheit = menge * 1000 / _gewichtLagermenge
 						mengeBasis = GetMengeBasis(mengeLagermengeneinheit, GrobplanEnum.GrobplanMengenart.Lager)
 					Else
 						mengeBasis = Decimal.Zero
@@ -617,15 +617,13 @@ Namespace Helper
 						_umrechnungsfaktorGrobplan = _umrechnungsfaktorVk * _umrechnungsfaktorVpVk
 					Case GrobplanEnum.GrobplanMengenart.GewichtKilogramm
 						_grobplanMengeneinheit = "kg"
-						' The factor is weight per LME divided by the LME factor. For example, 2.5
-						' / 10 = 0.25 per base unit. This needs a non-zero LME factor; Decimal
-						' division by zero raises DivideByZeroException.
-						_umrechnungsfaktorGrobplan = Convert.ToDouble(_gewichtLagermenge * 1000000 / _umrechnungsfaktorLme) / 1000000.0
+						' Base units per kilogram: the LME factor divided by the weight per LME. For
+						' example, 10 / 2.5 = 4. Without a weight the factor stays 0.
+						If _gewichtLagermenge <> 0D Then _umrechnungsfaktorGrobplan = Convert.ToDouble(_umrechnungsfaktorLme / _gewichtLagermenge)
 					Case GrobplanEnum.GrobplanMengenart.GewichtTonnen
 						_grobplanMengeneinheit = "t"
-						' Same as kilograms, scaled by a further 1/1000. For example, 2.5 / 10
-						' gives 0.00025 per base unit.
-						_umrechnungsfaktorGrobplan = Convert.ToDouble(_gewichtLagermenge * 1000000 / _umrechnungsfaktorLme) / 1000000000.0
+						' Same as kilograms, times 1000. For example, 10 / 2.5 * 1000 = 4000.
+						If _gewichtLagermenge <> 0D Then _umrechnungsfaktorGrobplan = Convert.ToDouble(_umrechnungsfaktorLme * 1000 / _gewichtLagermenge)
 					Case Else
 						Throw New Exception($"Mengenart '{_grobplanMengenart}' für Grobplan nicht ünterstützt.")
 				End Select
