@@ -36,8 +36,8 @@ Namespace BusinessLogic
         Private _currentFileEncoding As System.Text.Encoding
 
         ''' <summary>
-        ''' Only Initialize clears this flag. An importer built by the constructor that takes a
-        ''' definition name always writes ConnID, even for abaUIBelege.
+        ''' Cleared by Initialize and by the constructor that takes a definition name when the
+        ''' destination is abaUIBelege.
         ''' </summary>
         Private _supportsConnId As Boolean = True
 
@@ -56,6 +56,11 @@ Namespace BusinessLogic
             _importDef.Initialize(_man, programmId, Nothing)
             _importDef.Load(importDefName)
             _destinationTable = destinationTable
+
+            ' Rows for abaUIBelege are inserted without a ConnID column.
+            If _destinationTable = "abaUIBelege" Then
+                _supportsConnId = False
+            End If
         End Sub
 
         Public Sub New(ByVal man As Mandant, ByVal file As String, ByVal importDef As UiImportDefinition, ByVal destinationTable As String)
