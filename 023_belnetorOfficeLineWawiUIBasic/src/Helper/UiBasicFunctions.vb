@@ -99,7 +99,7 @@ Public Class UiBasicFunctions
 
     ''' <summary>
     ''' Assigns a value to a field or property found by name, converting text to the member's
-    ''' primitive type. Returns True once a field or property branch has run.
+    ''' primitive type. Returns True once the value is assigned, False when the text does not parse.
     ''' </summary>
     Public Shared Function SetPublicValue(zielObject As Object, zielEigenschaft As String, zielWert As Object) As Boolean
         Try
@@ -146,28 +146,28 @@ Public Class UiBasicFunctions
                                     If Boolean.TryParse(zielWert.ToString(), bln) Then
                                         fldInfo.SetValue(zielObject, bln)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Byte
                                     Dim byt As Byte
                                     If Byte.TryParse(zielWert.ToString(), byt) Then
                                         fldInfo.SetValue(zielObject, byt)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Char
                                     Dim ch As Char
                                     If Char.TryParse(zielWert.ToString(), ch) Then
                                         fldInfo.SetValue(zielObject, ch)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.DateTime
                                     Dim dat As Date
                                     If Date.TryParse(zielWert.ToString(), dat) Then
                                         fldInfo.SetValue(zielObject, dat)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.DBNull
                                     Throw New OfficeLineException(String.Format("Datentyp '{0}' wird nicht unterstützt", fldInfo.FieldType.Name))
@@ -176,14 +176,14 @@ Public Class UiBasicFunctions
                                     If Decimal.TryParse(zielWert.ToString(), dec) Then
                                         fldInfo.SetValue(zielObject, dec)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Double
                                     Dim dbl As Double
                                     If Double.TryParse(zielWert.ToString(), dbl) Then
                                         fldInfo.SetValue(zielObject, dbl)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Empty
                                     Throw New OfficeLineException(String.Format("Datentyp '{0}' wird nicht unterstützt", fldInfo.FieldType.Name))
@@ -192,35 +192,35 @@ Public Class UiBasicFunctions
                                     If Int16.TryParse(zielWert.ToString(), i16) Then
                                         fldInfo.SetValue(zielObject, i16)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Int32
                                     Dim i32 As Int32
                                     If Int32.TryParse(zielWert.ToString(), i32) Then
                                         fldInfo.SetValue(zielObject, i32)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Int64
                                     Dim i64 As Int64
                                     If Int64.TryParse(zielWert.ToString(), i64) Then
                                         fldInfo.SetValue(zielObject, i64)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.SByte
                                     Dim sByt As SByte
                                     If SByte.TryParse(zielWert.ToString(), sByt) Then
                                         fldInfo.SetValue(zielObject, sByt)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Single
                                     Dim sng As Single
                                     If Single.TryParse(zielWert.ToString(), sng) Then
                                         fldInfo.SetValue(zielObject, sng)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.String
                                     fldInfo.SetValue(zielObject, zielWert.ToString)
@@ -229,21 +229,21 @@ Public Class UiBasicFunctions
                                     If UInt16.TryParse(zielWert.ToString(), ui16) Then
                                         fldInfo.SetValue(zielObject, ui16)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.UInt32
                                     Dim ui32 As UInt32
                                     If UInt32.TryParse(zielWert.ToString(), ui32) Then
                                         fldInfo.SetValue(zielObject, ui32)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.UInt64
                                     Dim ui64 As UInt64
                                     If UInt64.TryParse(zielWert.ToString(), ui64) Then
                                         fldInfo.SetValue(zielObject, ui64)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case Else
                                     Throw New OfficeLineException(String.Format("Datentyp '{0}' wird nicht unterstützt", fldInfo.FieldType.Name))
@@ -271,28 +271,28 @@ Public Class UiBasicFunctions
                                     If Boolean.TryParse(zielWert.ToString(), bln) Then
                                         propInfo.SetValue(zielObject, bln, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Byte
                                     Dim byt As Byte
                                     If Byte.TryParse(zielWert.ToString(), byt) Then
                                         propInfo.SetValue(zielObject, byt, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Char
                                     Dim ch As Char
                                     If Char.TryParse(zielWert.ToString(), ch) Then
                                         propInfo.SetValue(zielObject, ch, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.DateTime
                                     Dim dat As Date
                                     If Date.TryParse(zielWert.ToString(), dat) Then
                                         propInfo.SetValue(zielObject, dat, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.DBNull
                                     Throw New OfficeLineException(String.Format("Datentyp '{0}' wird nicht unterstützt", propInfo.PropertyType.Name))
@@ -301,14 +301,14 @@ Public Class UiBasicFunctions
                                     If Decimal.TryParse(zielWert.ToString(), dec) Then
                                         propInfo.SetValue(zielObject, dec, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Double
                                     Dim dbl As Double
                                     If Double.TryParse(zielWert.ToString(), dbl) Then
                                         propInfo.SetValue(zielObject, dbl, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Empty
                                     Throw New OfficeLineException(String.Format("Datentyp '{0}' wird nicht unterstützt", propInfo.PropertyType.Name))
@@ -317,35 +317,35 @@ Public Class UiBasicFunctions
                                     If Int16.TryParse(zielWert.ToString(), i16) Then
                                         propInfo.SetValue(zielObject, i16, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Int32
                                     Dim i32 As Int32
                                     If Int32.TryParse(zielWert.ToString(), i32) Then
                                         propInfo.SetValue(zielObject, i32, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Int64
                                     Dim i64 As Int64
                                     If Int64.TryParse(zielWert.ToString(), i64) Then
                                         propInfo.SetValue(zielObject, i64, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.SByte
                                     Dim sByt As SByte
                                     If SByte.TryParse(zielWert.ToString(), sByt) Then
                                         propInfo.SetValue(zielObject, sByt, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.Single
                                     Dim sng As Single
                                     If Single.TryParse(zielWert.ToString(), sng) Then
                                         propInfo.SetValue(zielObject, sng, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.String
                                     propInfo.SetValue(zielObject, zielWert.ToString, Nothing)
@@ -354,21 +354,21 @@ Public Class UiBasicFunctions
                                     If UInt16.TryParse(zielWert.ToString(), ui16) Then
                                         propInfo.SetValue(zielObject, ui16, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.UInt32
                                     Dim ui32 As UInt32
                                     If UInt32.TryParse(zielWert.ToString(), ui32) Then
                                         propInfo.SetValue(zielObject, ui32, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case System.TypeCode.UInt64
                                     Dim ui64 As UInt64
                                     If UInt64.TryParse(zielWert.ToString(), ui64) Then
                                         propInfo.SetValue(zielObject, ui64, Nothing)
                                     Else
-                                        ' error
+                                        Return False
                                     End If
                                 Case Else
                                     Throw New OfficeLineException(String.Format("Datentyp '{0}' wird nicht unterstützt", propInfo.PropertyType.Name))
@@ -628,10 +628,10 @@ Public Class UiBasicFunctions
                     sRet = ConversionHelper.ToDateTime(zahl)
                 Case UIEnum.VisualBasicType.String
                     sRet = ConversionHelper.ToString(zahl, True)
-                ' A value stored with type Object is read back as Decimal. It is not returned as
-                ' the raw text.
+                ' A value stored with type Object is read back as the raw text, as the writer
+                ' stored it.
                 Case UIEnum.VisualBasicType.Object
-                    sRet = ConversionHelper.ToDecimal(zahl, True)
+                    sRet = ConversionHelper.ToString(zahl, True)
                 Case UIEnum.VisualBasicType.Boolean
                     sRet = ConversionHelper.ToBoolean(zahl)
                 Case UIEnum.VisualBasicType.Decimal
