@@ -35,13 +35,15 @@ Namespace Helper
         ''' <summary>
         ''' KeyedCollection calls this on insert and also on remove and replace, so a key assigned
         ''' here sticks to the item. The counter only grows: after adding three keyless items and
-        ''' removing "2", the next keyless item gets "4", not "2". An item added with its own key
-        ''' such as "1" can collide with a generated key, and KeyedCollection then throws
-        ''' ArgumentException.
+        ''' removing "2", the next keyless item gets "4", not "2". A generated key skips any key
+        ''' already in the collection; an item later added with its own key equal to a generated
+        ''' one still makes KeyedCollection throw ArgumentException.
         ''' </summary>
         Protected Overrides Function GetKeyForItem(ByVal item As UiCollectionItem) As String
             If String.IsNullOrEmpty(item.CollectionKey) Then
-                _lastIndex += 1
+                Do
+                    _lastIndex += 1
+                Loop While Contains(_lastIndex.ToString())
                 item.CollectionKey = _lastIndex.ToString()
             End If
             Return item.CollectionKey
