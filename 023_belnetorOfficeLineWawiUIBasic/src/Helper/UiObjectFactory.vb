@@ -79,7 +79,7 @@ Public Class UiObjectFactory
         End If
 
         Try
-            Dim result As Object = ExecuteInstanceMethod(comInteropObject, "GetRealObject", Nothing)
+            Dim result As Object = ExecuteInstanceMethod(comInteropObject, "GetRealObject", Type.EmptyTypes)
             Return result
         Catch ex As Exception
             Throw
