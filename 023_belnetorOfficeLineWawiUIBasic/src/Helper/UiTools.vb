@@ -25,7 +25,7 @@ Namespace Helper
         ''' </summary>
         Public Shared ReadOnly Property AppDate() As DateTime
             Get
-                Dim app As String = CurrentUserConfig.QueryValue(String.Empty, "Abf", Date.Today, _appPropertyDate).ToString()
+                Dim app As String = CurrentUserConfig.QueryValue("Abf", _appPropertyDate, Date.Today).ToString()
                 ' A value whose text equals today's is returned as Date.Today without parsing.
                 If app = Date.Today.ToString Then Return Date.Today
                 ' Parsed with the current culture, so a date stored in another culture's format
