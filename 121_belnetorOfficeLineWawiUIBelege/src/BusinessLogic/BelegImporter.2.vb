@@ -380,6 +380,7 @@ Partial Public Class BelegImporter
                         MergeMdePosRef(mdePosRef, mdePosRefAddK, False)
                         SubstractMdePosRef(mdePosAdd, mdePosRefAddK, True)
                         found = True
+                        Exit For
 
                     ElseIf MdePosRefEquals(mdePosRef, mdePosRefAddK, False, True) Then
                         '----------------------------------------------------------
