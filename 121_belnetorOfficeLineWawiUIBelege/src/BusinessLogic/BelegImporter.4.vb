@@ -453,6 +453,8 @@ Namespace BusinessLogic
                         Basic.ToolsErrors.DisposeReader(Reader)
                     End Using
                 Catch ex As Exception
+                    TraceLog.LogException(ex)
+                    Basic.ToolsErrors.LogError(ex, Errors)
                     Exit Sub
                 End Try
 
