@@ -48,7 +48,9 @@ Namespace BusinessLogic
                         mengenart = importierteMenge.Mengenart.Value
                     End If
 
-                    lagerPos = importierteMenge.ToLagerpos(Mandant, artHelper, mdePos.LagerplatzID, mengenart)
+                    If importierteMenge IsNot Nothing Then
+                        lagerPos = importierteMenge.ToLagerpos(Mandant, artHelper, mdePos.LagerplatzID, mengenart)
+                    End If
                     If lagerPos IsNot Nothing Then
                         If Not mdePos.MengeArt = mengenart Then
                             mdePos.MengeArt = mengenart
@@ -246,7 +248,7 @@ Namespace BusinessLogic
 
                 'Regular pallet with same content exists: get stId and refStId and re-import regular pallet content
                 If versandeinheitFound OrElse chargeExists Then
-                    If BestandsWirkung < 0 Then
+                    If BestandsWirkung < 0 AndAlso lagerPos IsNot Nothing Then
                         Dim chargenNr As String = ""
                         Dim serienNr As String = ""
                         If lagerPos.ChargenCollection.Any Then
@@ -339,9 +341,9 @@ Namespace BusinessLogic
                 Dim key As String
 
                 'Hier noch den StId und RefStId bearbeiten
-                Dim keyPrefix As String = PalettenLagerpositionen.MakeKey(versandeinheit0, belegjahr0, 0, 0)
+                Dim keyPrefix As String = PalettenLagerpositionen.MakeKey(versandeinheit0, belegjahr0, 0)
                 keyPrefix = Left(keyPrefix, Len(keyPrefix) - 1)
-                palLagerpositionen = New PalettenLagerpositionen(PalettenLagerpositionen.Where(Function(x) x.Key Like keyPrefix).ToDictionary(Function(x) x.Key, Function(x) x.Value))
+                palLagerpositionen = New PalettenLagerpositionen(PalettenLagerpositionen.Where(Function(x) x.Key Like keyPrefix & "*").ToDictionary(Function(x) x.Key, Function(x) x.Value))
 
                 key = PalettenLagerpositionen.MakeKey(versandeinheit0, belegjahr0, reader.GetInt32("StID"), reader.GetInt32("ReferenzStID"))
 
