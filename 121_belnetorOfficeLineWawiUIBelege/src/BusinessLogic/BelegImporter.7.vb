@@ -279,12 +279,12 @@ Namespace BusinessLogic
                                                              Optional ByVal jahr As Short = 0) As Boolean
             Dim ret = MyBase.SetBelegdatumAndBelegjahr(datum, jahr)
             ' A new LagerFunctions is built for the given date and year whenever the base call
-            ' succeeds, and also when none exists yet even though the base call failed. Both cases
-            ' return True. A failed call with existing stock functions keeps the old ones and
-            ' returns False.
+            ' succeeds, and also when none exists yet even though the base call failed. The result
+            ' of the base call is returned. A failed call with existing stock functions keeps the
+            ' old ones and returns False.
             If ret Or _lagerFunctions Is Nothing Then
                 _lagerFunctions = New LagerFunctions(Mandant, datum, jahr)
-                Return True
+                Return ret
             End If
             Return False
         End Function
