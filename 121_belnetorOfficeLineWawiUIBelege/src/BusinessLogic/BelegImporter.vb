@@ -310,7 +310,7 @@ Namespace BusinessLogic
             End If
 
             ' Errors that were already present are forwarded but do not fail this step.
-            If Importdefinition.Errors.Count > 0 Then
+            If Importdefinition.Errors.Count > 0 AndAlso Importdefinition.Errors.Count <= count Then
                 Importdefinition.Errors.CopyTo(Errors)
             End If
             ' Only errors added by the PrepareUserDefinedFields calls make this return False. For
@@ -485,6 +485,7 @@ Namespace BusinessLogic
                         ' beleg may be Nothing here when GetMdeBeleg itself threw, so that failure
                         ' is ignored.
                         Try : beleg.Errors.AppendError(25020, meldung) : Catch : End Try
+                        beleg = Nothing
                     End Try
 
                     ' Import Beleg-Positionen...
@@ -614,6 +615,7 @@ Namespace BusinessLogic
                 Return retValue
             Catch ex As Exception
                 ' The exception is swallowed here, and the method returns False.
+                ToolsErrors.LogError(ex, Errors)
                 Log.ErrorFormat("[{0}] {1}: {2}", LogName, sourcename, ex.Message)
                 TraceLog.LogError("[{0}] {1}: {2}", LogName, sourcename, ex.Message)
                 TraceLog.LogException(ex)
