@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Text
 Imports belnetor.OfficeLine.Wawi.UI.Basic.Helper
 Imports Renlarex.OfficeLine.Data
@@ -185,10 +186,10 @@ Namespace DataAccess
                     strClause.AppendFormat(" AND ({0} = {1})", fieldName, ConversionHelper.ToInt32(rsUIKopf.GetValue(fieldName)))
 
                   Case GetType(Decimal).Name
-                    strClause.AppendFormat(" AND ({0} = {1})", fieldName, ConversionHelper.ToDecimal(rsUIKopf.GetValue(fieldName)))
+                    strClause.AppendFormat(" AND ({0} = {1})", fieldName, ConversionHelper.ToDecimal(rsUIKopf.GetValue(fieldName)).ToString(CultureInfo.InvariantCulture))
 
                   Case Else
-                    strClause.AppendFormat(" AND ({0} = {1})", fieldName, rsUIKopf.GetString(fieldName))
+                    strClause.AppendFormat(" AND ({0} = {1})", fieldName, SqlStrings.ToSqlString(Convert.ToString(rsUIKopf.GetValue(fieldName), CultureInfo.InvariantCulture)))
                 End Select
               End If
             Catch ex As Exception
