@@ -117,12 +117,14 @@ Public Class GarritixHandler
 
         If Not importer.Initialize(mdeContext.Mandant, mde) Then
             mdeContext.Cancel = True
+            importer.Dispose()
             Throw New OfficeLineException("PostImporter initialisieren fehlgeschlagen.")
         End If
 
         If Not importer.ImportBelegPositionProperties(mdeContext.MdePos, mdeContext.Pos) Then
             mdeContext.Cancel = True
             importer.Errors.CopyTo(mde.Errors)
+            importer.Dispose()
             Return False
         End If
         If importer.Errors.Count > 0 Then
