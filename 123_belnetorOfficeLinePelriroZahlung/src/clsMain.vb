@@ -49,6 +49,7 @@ Public Class clsMain
             End While
 
         Catch ex As System.Exception
+            Throw
         Finally
             DisposeReader(oReader)
         End Try
