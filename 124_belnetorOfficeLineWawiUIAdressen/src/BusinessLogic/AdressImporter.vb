@@ -313,6 +313,9 @@ Public Class AdressImporter
             End If
             _importdefinition = importdefinition
 
+            ImportedAdressData.Clear()
+            ImportedKeys.Clear()
+
             Log.InfoFormat("[{0}] {1}: {2}  ImportMode={3}; ImportID={4}; Importdefinition={5}; ", LogName, "ImportAdressen",
                            "Importparameter:", _importMode, _importId,
                            _importdefinition.DefinitionName)
@@ -535,15 +538,17 @@ Public Class AdressImporter
 
             Log.DebugFormat("[{0}] {1}: {2}", LogName, "ImportAdressen", "Nachbehandlung der importierten Daten...")
 
-            ' Post-treatment runs over every collected item after all saves, because it changes
-            ' other stored rows directly in the database.
+            ' Post-treatment runs over every successfully saved item after all saves, because it
+            ' changes other stored rows directly in the database.
             If ImportedAdressData.Keys.Count > 0 Then
                 For Each myKey As String In ImportedAdressData.Keys
                     If _man.PrimaryDevice.GenericConnection.PendingRollback Then
                         Exit For
                     End If
                     importItem = ImportedAdressData(myKey)
-                    PostImportTreatment4EntityItem(importItem)
+                    If ImportedKeys.ContainsKey(myKey) Then
+                        PostImportTreatment4EntityItem(importItem)
+                    End If
 
                     importItem = Nothing
                 Next
@@ -860,6 +865,9 @@ Public Class AdressImporter
 
         Try
             Dim myKey As String = System.Guid.NewGuid.ToString
+            If rsUi.Contains("Kto") AndAlso rsUi.IsDBNull("Kto") = False AndAlso Info.IsNullOrEmpty(rsUi.GetString("Kto")) = False Then
+                myKey = rsUi.GetString("Kto")
+            End If
 
             'Suche nach Daten des Datensatzes in _importedAdressData
             If ImportedAdressData.TryGetValue(myKey, foundItem) Then
