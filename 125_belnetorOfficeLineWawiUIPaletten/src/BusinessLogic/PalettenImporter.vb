@@ -338,6 +338,8 @@ Namespace BusinessLogic
                 Dim palManagerImport As IPalettenManagerImport = Nothing
                 Dim lastNVE As Int64 = 0
                 Dim lastVaterNVE As Int64 = 0
+                Dim lastVaterPalNve As String = ""
+                Dim lastVaterPalBelegjahr As Int16 = 0
 
                 Do While Not (_importRecordset.BOF) And Not (_importRecordset.EOF)
                     Log.InfoFormat("[{0}] {1}: {2}", LogName, methodName, UiBasicFunctions.FormatUiMessage("next Record", _importRecordset))
@@ -399,6 +401,8 @@ Namespace BusinessLogic
                             ' manager is executed at once so the father is stored before any child
                             ' is linked to it, and a fresh manager is started for the child.
                             If vaterNve > 0 AndAlso Not vaterNve = lastVaterNVE Then
+                                lastVaterPalNve = ""
+                                lastVaterPalBelegjahr = 0
                                 Dim vaterPal As IPalette = CreatePalette(vaterNve, vaterVeBelegjahr, True, palManagerImport)
                                 If vaterPal IsNot Nothing Then
                                     If palManagerImport IsNot Nothing AndAlso Not vaterNve = lastVaterNVE Then
@@ -415,6 +419,8 @@ Namespace BusinessLogic
                                     _importRecordset.Item("VaterVersandeinheit") = vaterPal.Versandeinheit
                                     _importRecordset.Item("VaterBelegjahr") = vaterPal.Belegjahr
                                     _importRecordset.Update()
+                                    lastVaterPalNve = vaterPal.Versandeinheit
+                                    lastVaterPalBelegjahr = ConversionHelper.ToInt16(vaterPal.Belegjahr)
                                 Else
                                     cancelPal = True
                                 End If
@@ -427,12 +433,10 @@ Namespace BusinessLogic
                                         ' A nested child is executed on its own right away,
                                         ' because SetVaterPalette loads both pallets through a
                                         ' separate manager and can only link what is already
-                                        ' stored. The next row continues with the fresh manager
-                                        ' created here.
+                                        ' stored. The next row starts with a fresh manager.
                                         ExecuteLetztePalette(palManagerImport, nve, cancelPal, CurrentRecord - 1)
                                         palManagerImport = Nothing
-                                        palManagerImport = PalettenIntegrationFactory.CreatePalettenManagerImport(Mandant, Nothing, True)
-                                        SetVaterPalette(nve, veBelegjahr, vaterNve, vaterVeBelegjahr)
+                                        SetVaterPalette(newPal.Versandeinheit, ConversionHelper.ToInt16(newPal.Belegjahr), lastVaterPalNve, lastVaterPalBelegjahr)
                                     End If
                                     _importRecordset.Item("Versandeinheit") = newPal.Versandeinheit
                                     _importRecordset.Item("Belegjahr") = newPal.Belegjahr
@@ -744,9 +748,9 @@ Namespace BusinessLogic
                     End Try
                 End If
 
-                ' Count includes warnings, so any entry in palManager.Errors fails this row.
+                ' Only errors in palManager.Errors fail this row; warnings do not.
                 ' palManager is shared by all rows of the group.
-                If pal Is Nothing OrElse palManager.Errors.Count > 0 Then
+                If pal Is Nothing OrElse palManager.Errors.NumberOfErrors > 0 Then
                     Throw New OfficeLineException(25020, String.Format("{0} {1}", "Versandeinheit initialisieren fehlgeschlagen.", palManager.Errors.GetDescriptionSummary()))
                 Else
                     ' Weights and mapped pallet properties are only set on new child pallets. Rows
@@ -875,10 +879,10 @@ Namespace BusinessLogic
         ''' <param name="veBelegjahr"></param>
         ''' <param name="nveVater"></param>
         ''' <param name="veBelegjahrVater"></param>
-        Private Sub SetVaterPalette(ByVal nve As Int64, ByVal veBelegjahr As Int16, ByVal nveVater As Int64, ByVal veBelegjahrVater As Int16)
+        Private Sub SetVaterPalette(ByVal nve As String, ByVal veBelegjahr As Int16, ByVal nveVater As String, ByVal veBelegjahrVater As Int16)
             ' Links the stored child to the stored father through its own IPalettenManager, so
             ' both must have been executed before this call. The pallets are looked up by the
-            ' numbers from the file.
+            ' numbers the import managers assigned.
             Dim methodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
             Try
                 Log.InfoFormat("[{0}] {1}: {2}", LogName, methodName, "Vater-Palette setzen")
@@ -890,8 +894,8 @@ Namespace BusinessLogic
                     Throw New OfficeLineException("PalettenManager initialisieren fehlgeschlagen.")
                 End If
 
-                Dim pal As IPalette = palmgr.GetPalette(nve.ToString(), veBelegjahr)
-                Dim palVater As IPalette = palmgr.GetPalette(nveVater.ToString(), veBelegjahrVater)
+                Dim pal As IPalette = palmgr.GetPalette(nve, veBelegjahr)
+                Dim palVater As IPalette = palmgr.GetPalette(nveVater, veBelegjahrVater)
 
                 palmgr.AddPalette2Palette(palVater, pal)
                 palmgr.ExecuteBeforeOL()
@@ -902,10 +906,10 @@ Namespace BusinessLogic
                 End If
 
             Catch ex As Exception
-                ' Every failure ends here, including the manager errors thrown above, and goes to
-                ' the trace log only. Neither the caller nor the protocol sees it, and the row
-                ' still counts as imported.
+                ' Every failure ends here, including the manager errors thrown above, is traced
+                ' and passed on to the caller.
                 TraceLog.LogException(ex)
+                Throw
             End Try
 
         End Sub
