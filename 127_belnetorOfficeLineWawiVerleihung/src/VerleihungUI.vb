@@ -26,11 +26,12 @@ Public Class VerleihungUI
         Dim strSQL As New Text.StringBuilder()
         Dim bReturn As Boolean
         Dim DB As DAO.Database
-        Dim CurrentIndex As Integer = lGetCurrentPositionIndex(man, dbTarget)
+        Dim CurrentIndex As Integer
 
         If man Is Nothing Or dbTarget Is Nothing Or beleg Is Nothing Then
             Return False
         End If
+        CurrentIndex = lGetCurrentPositionIndex(man, dbTarget)
         DB = dbTarget
         bReturn = True
         iDruckIndex = 0
@@ -49,6 +50,7 @@ Public Class VerleihungUI
         ' For example, a stored maximum of 7 makes the first new row 8.
         iDruckIndex += 1
         rs.Close()
+        rs = Nothing
 
         Try
             strSQL = New Text.StringBuilder()
@@ -116,6 +118,7 @@ Public Class VerleihungUI
             rs.Close()
         Catch ex As Exception
             bReturn = False
+            If rs IsNot Nothing Then rs.Close()
         Finally
             ' The source recordset is released even after a failure.
             Bfct.DisposeRecordset(rsGE)
