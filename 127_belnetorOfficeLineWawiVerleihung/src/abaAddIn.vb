@@ -215,6 +215,7 @@ Partial Public Class GARRITIXHandler
         errorText = ex.Message
         Dim mbResult As Boolean = False
       End If
+      Return False
     End Try
 
     Return True
