@@ -155,9 +155,10 @@ Public NotInheritable Class RVBStringsMatchReplacer
     Private _replacePatterns As Dictionary(Of String, String)
 
     ''' <summary>
-    ''' Holds the single cached instance, which lives for the lifetime of the process.
+    ''' Holds the cached instance for the client it was built for; it is rebuilt when another client is passed.
     ''' </summary>
     Private Shared replacer As RVBStringsMatchReplacer
+    Private Shared replacerMandant As Renlarex.OfficeLine.Engine.Mandant
     Private Shared classLocker As New Object
 
     ''' <summary>
@@ -200,19 +201,19 @@ Public NotInheritable Class RVBStringsMatchReplacer
     End Sub
 
     ''' <summary>
-    ''' The instance is checked once outside the lock and once inside it, so only the first call
-    ''' pays for locking. Concurrent first calls still create just one instance. The first
-    ''' client passed in fixes the designations for all later calls, and the argument is ignored
-    ''' once the instance exists.
+    ''' The instance is checked under the lock, so concurrent calls see a consistent instance.
+    ''' The cached instance is reused while the same client is passed, and rebuilt with the
+    ''' designations of another client when a different one is passed.
     ''' </summary>
     Private Shared Function Instance(man As Renlarex.OfficeLine.Engine.Mandant) As RVBStringsMatchReplacer
-        If replacer Is Nothing Then
-            SyncLock classLocker
-                If replacer Is Nothing Then replacer = New RVBStringsMatchReplacer(man)
-            End SyncLock
-        End If
+        SyncLock classLocker
+            If replacer Is Nothing OrElse replacerMandant IsNot man Then
+                replacer = New RVBStringsMatchReplacer(man)
+                replacerMandant = man
+            End If
 
-        Return replacer
+            Return replacer
+        End SyncLock
     End Function
 
 
