@@ -127,15 +127,13 @@ Public Class Schicht
 
         sqlW.AppendFormat(" (Mandant = {0}) AND (SchichtID={1})", _man.Id, _schichtID)
 
-        ' One batch does both cases: it inserts when no row exists for this Mandant and SchichtID,
-        ' otherwise it updates. Bearbeiter and Beginn are written only in the UPDATE branch.
+        ' One batch does both cases: it inserts the row when none exists for this Mandant and
+        ' SchichtID, then updates it, so Bearbeiter and Beginn are written for a new shift too.
         sql.AppendFormat(" IF NOT EXISTS (SELECT 1 FROM abaProduktionSchichten WHERE {0})", sqlW.ToString)
         sql.Append(" BEGIN ")
         sql.Append("INSERT INTO abaProduktionSchichten (Mandant, SchichtID, Schichtart, Schichtnummer)")
         sql.AppendFormat(" VALUES ({0}, {1}, {2}, {3}) ", _man.Id, SchichtID, Schichtart, Schichtnummer)
         sql.Append(" END ")
-        sql.Append(" ELSE ")
-        sql.Append(" BEGIN ")
 
         sql.Append(" UPDATE abaProduktionSchichten SET ")
         sql.AppendFormat(" Schichtnummer = {0}", Schichtnummer)
@@ -144,7 +142,6 @@ Public Class Schicht
         sql.AppendFormat(", Bearbeiter = '{0}'", Replace(Bearbeiter, "'", "''"))
         sql.AppendFormat(", Beginn = {0}", DateTimeHelper.DateToAdo(Schichtbeginn, True))
         sql.AppendFormat(" WHERE {0}", sqlW.ToString)
-        sql.Append(" END ")
 
         _man.MainDevice.GenericConnection.ExecuteNonQuery(sql.ToString)
 
