@@ -451,6 +451,8 @@ Public Class FleischAtr
         DatumDerVorVerarbeitungBis = getMaxDate(DatumDerVorVerarbeitungBis, item.DatumDerVorVerarbeitungBis)
 
         OrteDerZerlegung.Merge(item.OrteDerZerlegung)
+        DatumDerZerlegungVon = getMinDate(DatumDerZerlegungVon, item.DatumDerZerlegungVon)
+        DatumDerZerlegungBis = getMaxDate(DatumDerZerlegungBis, item.DatumDerZerlegungBis)
 
     End Sub
 
