@@ -198,7 +198,7 @@ Public Class XMLContentExportData
     Public Shared Function GetExportsToUpload(ByVal man As Engine.Mandant, ByVal exportDatumVon As Date) As List(Of XMLContentExport)
         Dim sb As New StringBuilder
         sb.Append("select * from abaChargeXMLExport with (readuncommitted) ")
-        sb.Append("inner join (select t.Mandant, t.SupplierCode, t.Artikel, t.AuspraegungId, t.Charge, MAX(ExportDatumUhrzeit) LastExportDatumUhrZeit")
+        sb.Append("inner join (select t.Mandant, t.SupplierCode, t.Artikel, t.AuspraegungId, t.Charge, t.WEArtikel, t.WEAuspraegungId, t.WECharge, MAX(ExportDatumUhrzeit) LastExportDatumUhrZeit")
         sb.Append("			from abaChargeXMLExport t with (readuncommitted)")
         sb.Append("            WHERE t.Mandant = @Mandant AND UploadStatus IS NULL")
         If exportDatumVon <> Nothing Then
@@ -210,6 +210,9 @@ Public Class XMLContentExportData
         sb.Append("	AND abaChargeXMLExport.Artikel = lastExport.Artikel")
         sb.Append("	AND abaChargeXMLExport.AuspraegungId = lastExport.AuspraegungId")
         sb.Append("	AND abaChargeXMLExport.Charge = lastExport.Charge")
+        sb.Append("	AND (abaChargeXMLExport.WEArtikel = lastExport.WEArtikel OR (abaChargeXMLExport.WEArtikel IS NULL AND lastExport.WEArtikel IS NULL))")
+        sb.Append("	AND (abaChargeXMLExport.WEAuspraegungId = lastExport.WEAuspraegungId OR (abaChargeXMLExport.WEAuspraegungId IS NULL AND lastExport.WEAuspraegungId IS NULL))")
+        sb.Append("	AND (abaChargeXMLExport.WECharge = lastExport.WECharge OR (abaChargeXMLExport.WECharge IS NULL AND lastExport.WECharge IS NULL))")
         sb.Append("	AND abaChargeXMLExport.ExportDatumUhrzeit = lastExport.LastExportDatumUhrZeit")
         sb.Append(" WHERE abaChargeXMLExport.Mandant = @Mandant AND UploadStatus IS NULL ")
         ' The date bound is applied both inside the subquery and here, so the latest time is
