@@ -302,13 +302,13 @@ Public Class Lot
                 .Value = FleischAttributes(i).DatumDerVerarbeitungVon
             }
 
-            If (Not FleischAttributes(i).DatumDerVorVerarbeitungBis.IsSageValidDateTime()) Then
+            If (FleischAttributes(i).DatumDerVorVerarbeitungBis.IsSageValidDateTime()) Then
                 attr.Attribut_DatumderVorverarbeitungBis = New Schema_Fleisch_2017AttributesAttribut_DatumderVorverarbeitungBis With {
                     .Value = FleischAttributes(i).DatumDerVorVerarbeitungBis
                 }
             End If
 
-            If (Not FleischAttributes(i).DatumDerVorVerarbeitungVon.IsSageValidDateTime()) Then
+            If (FleischAttributes(i).DatumDerVorVerarbeitungVon.IsSageValidDateTime()) Then
                 attr.Attribut_DatumderVorverarbeitungVon = New Schema_Fleisch_2017AttributesAttribut_DatumderVorverarbeitungVon With {
                     .Value = FleischAttributes(i).DatumDerVorVerarbeitungVon
                 }
@@ -323,7 +323,6 @@ Public Class Lot
             attr.Attribut_LandderAufzucht = New Schema_Fleisch_2017AttributesAttribut_LandderAufzucht With {
                 .Value = FleischAttributes(i).LandDerAufzucht.Value
             }
-            lt.LotNo = LotNo
 
             ' Location elements are created only for non-empty lists, so an empty list leaves
             ' the XML element Nothing instead of an empty array.
@@ -375,6 +374,7 @@ Public Class Lot
 
         Next
 
+        lt.LotNo = LotNo
         lt.ArticlePictureKey = ArticlePictureKey
         lt.ArticleVideoKey = ArticleVideoKey
         lt.MultiPictureKeys = MultiPictureKeys
@@ -407,6 +407,7 @@ Public Class Lot
     Public Function Clone() As Lot
         Dim result As New Lot
         result.PosType = PosType
+        result.LotNo = LotNo
         result.Status = Status
         result.ArticlePictureKey = ArticlePictureKey
         result.ArticleVideoKey = ArticleVideoKey
