@@ -147,7 +147,7 @@ Public Class XMLContentCacheExport
                 attribut.OrteDerSchlachtung.Clear()
                 attribut.OrteDerSchlachtung.Add(New addressElementTypeRequired With {.CityRequired = adresse_Rd.LieferOrt, .CountryRequired = adresse_Rd.LieferLandValue, .Zip = adresse_Rd.LieferPLZ})
                 attribut.DatumDerSchlachtungVon = ChargeXMLData.GetMinMaxFmRmDateStartEnde(_man, artikel, auspraegungId, charge, True)
-                attribut.DatumDerVerarbeitungBis = ChargeXMLData.GetMinMaxFmRmDateStartEnde(_man, artikel, auspraegungId, charge, False)
+                attribut.DatumDerSchlachtungBis = ChargeXMLData.GetMinMaxFmRmDateStartEnde(_man, artikel, auspraegungId, charge, False)
             End If
             If _behConfig.zerlegung Then
                 attribut.OrteDerZerlegung.Clear()
