@@ -57,8 +57,8 @@ Public Class XMLContentCacheImport
                 If importContent Is Nothing Then
                     If errors IsNot Nothing Then
                         errors.AppendError(25020, String.Format(My.Resources.errNoSourceLot, node.Artikel, node.AuspraegungId, node.Charge))
-                        Exit Sub
                     End If
+                    Exit Sub
                 End If
 
                 Add(node.ToString(), importContent)
