@@ -38,7 +38,12 @@ Public Class PartieBookingManager
 
         Try
             'create buchungstanstkode
-            deleteBuchungen(beleg)
+            For Each delPos As BelegPosition In beleg.PositionenDeleted
+                deleteBuchungen(delPos)
+            Next
+            For Each delPos In beleg.Positionen
+                deleteBuchungen(delPos)
+            Next
             Dim buchungsHandle As Integer
             Dim sitzung As New Pelriro.Buchungsautomat.Sitzung(_man)
 
@@ -80,6 +85,7 @@ Public Class PartieBookingManager
                     End If
 
                     If _man.ApplicationStateInfo.Count > 0 Then
+                        PartieDataProvider.UpdateFibuTans(_man, pos, s)
                         Throw New OfficeLineException(_man.ApplicationStateInfo.GetDescriptionSummary)
                     End If
 
@@ -89,6 +95,8 @@ Public Class PartieBookingManager
 
                 Next
             Next
+
+            Return True
 
         Catch ex As Exception
             ' Failures are recorded on the document as error 25020 instead of being thrown;
@@ -143,6 +151,7 @@ Public Class PartieBookingManager
             If buchung.Delete(transactionTan) Then
                 Return
             End If
+            Throw New OfficeLineException(_man.ApplicationStateInfo.GetDescriptionSummary())
         Else
             ' A posting that cannot be deleted is skipped silently only when state info holds
             ' item 1201; in every other case an exception with the state summary is thrown.
