@@ -186,9 +186,8 @@ Public Class ChargenItemSql
     'insert-part
     command.AppendInParameter("Mandant", GetType(Short), man.Id)
     command.AppendInParameter("Artikel", GetType(String), chargenItem.Artikelnummer)
-    If chargenItem.ChargeMitArtikelVarianten Then
-      command.AppendInParameter("AuspraegungID", GetType(Integer), chargenItem.AuspraegungID)
-    End If
+    ' Bound also without variants: abaGetFreigabeStatusCharge always reads @AuspraegungID.
+    command.AppendInParameter("AuspraegungID", GetType(Integer), chargenItem.AuspraegungID)
     command.AppendInParameter("Charge", GetType(String), chargenItem.Charge)
     'Vorsicht ELBELORChargen.Langtext is NOT NULL
     If String.IsNullOrWhiteSpace(chargenItem.Langtext) Then
