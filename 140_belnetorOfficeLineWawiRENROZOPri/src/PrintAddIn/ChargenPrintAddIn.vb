@@ -54,6 +54,7 @@ Namespace PrintAddIn
                 ClearPrintTableData("abaTblPrintChargenAnalysen")
             Catch ex As Exception
                 TraceLog.LogException(ex)
+                Throw
             End Try
         End Sub
     End Class
