@@ -171,8 +171,8 @@ Public Class ChargenPrintDataProvider
         End Select
 
         '###############################################################################################################
+        Dim rstDruck As DAO.Recordset = Nothing
         Try
-            Dim rstDruck As DAO.Recordset
             Dim sbWhere As New StringBuilder
             sbWhere.AppendFormat("ConnID = {0} AND Artikelnummer = {1} AND Charge = {2}", _
                                   man.MultiUserServiceMain.ConnectionId, SqlStrings.ToSqlString(pos.Artikelnummer), SqlStrings.ToSqlString(charge.Charge))
@@ -191,6 +191,7 @@ Public Class ChargenPrintDataProvider
             If existsRow Then
                 sbSQL.AppendFormat("SELECT * FROM {0} WHERE {1}", "abaTblPrintChargenDetails", sbWhere.ToString)
                 rstDruck = printAddIn.DbTarget.OpenRecordset(sbSQL.ToString)
+                rstDruck.Edit()
             Else
                 ' A new print index is allocated only for a new row; an existing row keeps its
                 ' original DruckIndex.
@@ -375,14 +376,14 @@ Public Class ChargenPrintDataProvider
                                             s = ConversionHelper.ToString(rstDruck.Fields.Item("PalettennummernKurz").Value)
                                             If String.IsNullOrEmpty(s) Then
                                                 rstDruck.Fields.Item("PalettennummernKurz").Value = paN
-                                            ElseIf Not s.Contains(paN) Then
+                                            ElseIf Array.IndexOf(s.Split(New String() {", "}, StringSplitOptions.None), paN) < 0 Then
                                                 rstDruck.Fields.Item("PalettennummernKurz").Value = s & ", " & paN
                                             End If
                                             'Lang'
                                             s = ConversionHelper.ToString(rstDruck.Fields.Item("PalettennummernLang").Value)
                                             If String.IsNullOrEmpty(s) Then
                                                 rstDruck.Fields.Item("PalettennummernLang").Value = paL
-                                            ElseIf Not s.Contains(paL) Then
+                                            ElseIf Array.IndexOf(s.Split(New String() {", "}, StringSplitOptions.None), paL) < 0 Then
                                                 rstDruck.Fields.Item("PalettennummernLang").Value = s & ", " & paL
                                             End If
                                         End If
@@ -402,6 +403,7 @@ Public Class ChargenPrintDataProvider
             ' Errors are logged and reported as False rather than thrown, so the caller decides
             ' whether printing goes on.
             belnetor.OfficeLine.Wawi.RENROZO.Paletten.TraceLog.LogException(ex)
+            CloseRecordset(rstDruck)
             Return False
         End Try
     End Function
@@ -457,6 +459,7 @@ Public Class ChargenPrintDataProvider
         End Select
 
         '###############################################################################################################
+        Dim rstDruck As DAO.Recordset = Nothing
         Try
             Dim druckIndex As Integer = printAddIn.GetNextPrintIndex("abaTblPrintChargenAnalysen", "DruckIndex")
             ' The document language selects the translated characteristic label. A parts-list
@@ -464,7 +467,7 @@ Public Class ChargenPrintDataProvider
             Dim strSprache As String = (If(pos.istBelegPosition, pos.BelegPosition.Parent.Sprache, pos.BelegStueckliste.Parent.Parent.Sprache))
 
             ' WHERE 1=2 opens an empty recordset that has the table's fields, ready for AddNew.
-            Dim rstDruck As DAO.Recordset = printAddIn.DbTarget.OpenRecordset("SELECT * FROM abaTblPrintChargenAnalysen WHERE 1=2")
+            rstDruck = printAddIn.DbTarget.OpenRecordset("SELECT * FROM abaTblPrintChargenAnalysen WHERE 1=2")
             rstDruck.AddNew()
 
             For Each fld As DAO.Field In rstDruck.Fields
@@ -520,9 +523,18 @@ Public Class ChargenPrintDataProvider
 
         Catch ex As Exception
             belnetor.OfficeLine.Wawi.RENROZO.Paletten.TraceLog.LogException(ex)
+            CloseRecordset(rstDruck)
             Return False
         End Try
     End Function
+
+    Private Shared Sub CloseRecordset(ByVal rst As DAO.Recordset)
+        If rst Is Nothing Then Return
+        Try
+            rst.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
 
 End Class
 End Namespace
