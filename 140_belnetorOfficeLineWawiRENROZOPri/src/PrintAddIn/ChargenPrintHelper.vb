@@ -201,13 +201,15 @@ Namespace PrintAddIn
 				Using reader As IGenericReader = ChargenDataProvider.getChargenAnalysenIDReader(man, pos.Artikelnummer, pos.AuspraegungsHandle, charge.Charge, "EMPTY", True)
 					While reader.Read
 						Dim analyse As New dalnoViaAnalyse
-
-						analyse.Initialize(man)
-						' Analyses that fail to load are skipped without notice.
-						If analyse.Load(reader.GetInt32("AnalysenID"), Nothing) Then
-							ChargenPrintDataProvider.WriteChargenAnalyse(man, printAddIn, pos, charge, analyse, posIndex)
-						End If
-						analyse.Dispose()
+						Try
+							analyse.Initialize(man)
+							' Analyses that fail to load are skipped without notice.
+							If analyse.Load(reader.GetInt32("AnalysenID"), Nothing) Then
+								ChargenPrintDataProvider.WriteChargenAnalyse(man, printAddIn, pos, charge, analyse, posIndex)
+							End If
+						Finally
+							analyse.Dispose()
+						End Try
 					End While
 
 					reader.Close()
@@ -232,9 +234,9 @@ Namespace PrintAddIn
 				Throw New ArgumentNullException("printAddIn")
 			End If
 
+			Dim rsPrintChargen As DAO.Recordset = Nothing
+			Dim rsPrintArtikel As DAO.Recordset = Nothing
 			Try
-				Dim rsPrintChargen As DAO.Recordset
-				Dim rsPrintArtikel As DAO.Recordset
 				Dim linkID As Int32 = 0
 				Dim id As Int32
 
@@ -259,6 +261,7 @@ Namespace PrintAddIn
 					End If
 
 					rsPrintArtikel.Close()
+					rsPrintArtikel = Nothing
 
 					linkID = id
 
@@ -268,12 +271,20 @@ Namespace PrintAddIn
 				End While
 
 				rsPrintChargen.Close()
+				rsPrintChargen = Nothing
 
 				Return True
 
 			Catch ex As Exception
 				TraceLog.LogException(ex)
 				Return False
+			Finally
+				If rsPrintArtikel IsNot Nothing Then
+					rsPrintArtikel.Close()
+				End If
+				If rsPrintChargen IsNot Nothing Then
+					rsPrintChargen.Close()
+				End If
 			End Try
 
 		End Function
