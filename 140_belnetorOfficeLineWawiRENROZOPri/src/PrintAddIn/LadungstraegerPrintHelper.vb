@@ -13,6 +13,7 @@ Namespace PrintAddIn
 		Public Shared Function PrintPrepareBeleg(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal ladungstraegerCon As ILadungstraegerContainer, ByVal printAddIn As PalettenPrintAddIn, ByVal beleg As Beleg, ByVal showAutoLadungstraeger As Boolean) As Boolean
 
 			Dim ltPos As ILadungstraeger
+			Dim rs As DAO.Recordset = Nothing
 
 			If beleg Is Nothing Then
 				Return False
@@ -28,7 +29,7 @@ Namespace PrintAddIn
 				Dim druckIndex As Int32 = printAddIn.GetNextPrintMainIndex()
 
 				' 1=2 opens an empty recordset that is only used for AddNew.
-				Dim rs As DAO.Recordset = printAddIn.DbTarget.OpenRecordset("SELECT * FROM abaTblPrintLadungstraeger WHERE 1=2")
+				rs = printAddIn.DbTarget.OpenRecordset("SELECT * FROM abaTblPrintLadungstraeger WHERE 1=2")
 
 				Dim colLTAuto As LadungstraegerCollectionBase = ladungstraegerCon.GetLadungstraegerCol(man, PalettenEnum.AbfLadungstraegerVerursacher.Auto)
 				Dim colLTRueck As LadungstraegerCollectionBase = ladungstraegerCon.GetLadungstraegerCol(man, PalettenEnum.AbfLadungstraegerVerursacher.Ruecklieferung)
@@ -107,8 +108,6 @@ Namespace PrintAddIn
 
 				colLTAuto.Clear()
 
-				rs.Close()
-
 				Return True
 
 			Catch ex As Exception
@@ -116,6 +115,10 @@ Namespace PrintAddIn
 				' Unlike the other helpers, the error is raised again after logging.
 				Throw
 
+			Finally
+				If rs IsNot Nothing Then
+					rs.Close()
+				End If
 			End Try
 
 		End Function
