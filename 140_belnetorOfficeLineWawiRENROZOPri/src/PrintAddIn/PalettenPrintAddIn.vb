@@ -41,6 +41,8 @@ Namespace PrintAddIn
 				Return True
 			End If
 
+			ClearMissingTablesAndFields()
+
 			Me.PrintTableExists("abaTblPrintPositionPaletten")
 			Me.PrintTableExists("abaTblPrintPositionPalettenPos")
 			Me.PrintTableExists("abaTblPrintPositionPalettenPosChargen")
@@ -62,7 +64,7 @@ Namespace PrintAddIn
 		End Function
 
 		''' <summary>
-		''' Errors are logged, not raised. The first failure leaves the remaining tables uncleared.
+		''' Errors are logged and raised again. The first failure leaves the remaining tables uncleared.
 		''' </summary>
 		Public Overrides Sub ClearAllPrintTableData()
 
@@ -79,6 +81,7 @@ Namespace PrintAddIn
 
 			Catch ex As Exception
 				TraceLog.LogException(ex)
+				Throw
 			End Try
 
 		End Sub
