@@ -202,7 +202,7 @@ Namespace PrintAddIn
                 _dbTarget.Execute(String.Format("DELETE FROM {0} {1}", tableName, filter))
 
             Catch ex As Exception
-
+                Throw
             End Try
         End Sub
 
