@@ -194,10 +194,10 @@ Namespace PrintEngine
                 End Select
             Else
                 ' For a BOM component both quantities stay in the base unit without conversion,
-                ' but lmenge still comes from the document position.
+                ' and the delivery quantity comes from the component.
                 _printEngine.Bag.StringValues.Item("LiefermengeME") = stueckliste.MengeneinheitBasis
                 _printEngine.Bag.StringValues.Item("ChargenmengeME") = stueckliste.MengeneinheitBasis
-                ChargeMenge = lmenge
+                ChargeMenge = stueckliste.MengeBasis
                 ChargenMengeART = cmenge
                 nks = stueckliste.MengeBasisNks
             End If
