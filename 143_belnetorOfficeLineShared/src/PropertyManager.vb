@@ -64,11 +64,12 @@ Public Class PropertyManager
 #Region "Static Methods"
 
     ''' <summary>
-    ''' There is one shared instance. The lock only guards its creation.
+    ''' There is one shared instance, recreated when a different Mandant is requested.
+    ''' The lock only guards its creation.
     ''' </summary>
     Public Shared Function Instance(ByVal man As Mandant) As PropertyManager
         SyncLock [syncLock]
-            If _instance Is Nothing Then
+            If _instance Is Nothing OrElse _instance._man IsNot man Then
                 _instance = New PropertyManager(man)
             End If
 
