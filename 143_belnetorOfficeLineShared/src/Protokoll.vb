@@ -159,8 +159,16 @@ Public Class Protokoll
         Dim sb As New StringBuilder()
 
         'Get TAN
-        If _protokollId = 0 Then _protokollId = Global.belnetor.OfficeLine.Integration.BasicFunctions.GetBelnetorTan(_man, "abaProtokoll", 1)
-        ' Index counts saved rows per instance and starts at 1. It is raised before the
+        If _protokollId = 0 Then
+            _protokollId = Global.belnetor.OfficeLine.Integration.BasicFunctions.GetBelnetorTan(_man, "abaProtokoll", 1)
+        ElseIf _index = 0 Then
+            Dim cmd As IGenericCommand = _man.MainDevice.GenericConnection.CreateSqlStringCommand("SELECT ISNULL(MAX([Index]), 0) FROM abaProtokoll WHERE Mandant = @Mandant AND ProtokollID = @ProtokollID")
+            cmd.AppendInParameter("Mandant", GetType(Int16), CType(_man, MandantBase).Id)
+            cmd.AppendInParameter("ProtokollID", GetType(Int32), _protokollId)
+            _index = CInt(cmd.ExecuteScalar())
+        End If
+        ' Index counts saved rows and continues after the highest index already stored for
+        ' this ProtokollID (starting at 1 for a new one). It is raised before the
         ' insert, so a failed insert still uses up a number.
         _index += 1
         sb.Append("INSERT INTO abaProtokoll (Mandant, ProtokollID, [Index], [Source], [Key], [Message], [Level]) VALUES ")
