@@ -301,6 +301,7 @@ Public Class ApplicatorJob
                     '20150522
                     sql.AppendFormat(" WHERE (Versandeinheit = {0})", SqlStrings.ToSqlString(VersandeinheitOrg))
                     Dim recCharge As IGenericRecordset = man.MainDevice.GenericConnection.OpenRecordset(sql.ToString, False)
+                    Try
 
                     ' An empty recordset has EOF and BOF both true, so the loop does not run.
                     Do Until recCharge.EOF Or recCharge.BOF
@@ -337,8 +338,10 @@ Public Class ApplicatorJob
                         recCharge.MoveNext()
                     Loop
 
-                    recCharge.Close()
-                    recCharge = Nothing
+                    Finally
+                        recCharge.Close()
+                        recCharge = Nothing
+                    End Try
                 End If
 
                 ' MengeRE is raised to at least the sum of the batch quantities. For example,
@@ -532,6 +535,7 @@ Public Class ApplicatorJob
                             Errors.AppendError(25020, My.Resources.ErrAbbruchAusCommonMethod)
                         End If
                         skipGarritixApplikator = True
+                        If bImportieren Then applJob.Beenden()
                         recPaletten("IstFehler") = -1
                         recPaletten("Meldungen") = GarritixContextAppl.Errors.GetDescriptionSummary()
                         recPaletten.Update()
@@ -581,6 +585,7 @@ Public Class ApplicatorJob
                     ' passes the error check at the next record. The failure stays recorded only
                     ' in this row's Meldungen.
                     applJob.Errors.Clear()
+                    If bImportieren Then applJob.Beenden()
                     recPaletten.Update()
                     recPaletten.MoveNext()
                     Continue Do
@@ -597,6 +602,7 @@ Public Class ApplicatorJob
                     recPaletten("IstFehler") = -1
                     recPaletten("Meldungen") = ex.Message
                     applJob.Errors.Clear()
+                    If bImportieren Then applJob.Beenden()
                     recPaletten.Update()
                     recPaletten.MoveNext()
                     Continue Do
