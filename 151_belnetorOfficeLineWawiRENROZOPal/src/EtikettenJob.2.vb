@@ -428,9 +428,9 @@ Partial Public Class EtikettenJob
                     _lagentrenner.Clear()
                 End If
             Else
-                ' A code is added only if the collection already exists. If it doesn't, the call
-                ' still returns True without adding anything.
-                If _lagentrenner IsNot Nothing Then
+                ' The collection is created on first use through the Lagentrenner property, as in
+                ' the other overloads.
+                If Lagentrenner IsNot Nothing Then
                     ' A code that is already present, or one the provider doesn't know, returns
                     ' False, and nothing is merged.
                     If _lagentrenner.ContainsLagentrenner(kennzeichen) Then Return False
@@ -560,7 +560,7 @@ Partial Public Class EtikettenJob
             ' The inner Try keeps a failing user field from stopping the rest of the reset.
             Try
                 For Each udf In Me.UserProperties
-                    udf.Value = VariantType.Empty
+                    udf.Value = Nothing
                 Next
             Catch
             End Try
