@@ -120,7 +120,9 @@ Partial Public Class EtikettenJob
 				End If
 			Case -1
 				handelseinheiten = 0
-				mengeVerbrauchereinheitenJeHandelseinheit = jeHandelseinheit
+				_mengeartVerbrauchereinheit = mengeart
+				MEVerbrauchereinheit = einheit
+				_mengeVerbrauchereinheitenJeHandelseinheit = jeHandelseinheit
 				' With 0 consumer units per trade unit, the trade-unit count stays 0.
 				If jeHandelseinheit <> 0 Then handelseinheiten = ArtikelMengen.Transform(menge, jeHandelseinheit, False, MengeHandelseinheitNks, 0)
 				_mengeHandelseinheiten = handelseinheiten
@@ -142,6 +144,7 @@ Partial Public Class EtikettenJob
 				End Select
 				_mengeBasis = mengeBasisNeu
 				If menge <> 0 Then umrechnung = CDbl(mengeBasisNeu) / CDbl(menge)
+				_mengeVerbrauchereinheitUmrechnung = umrechnung
 		End Select
 
 		Recalc()
@@ -350,11 +353,11 @@ Partial Public Class EtikettenJob
 			End Select
 			' For fixed kinds the count per trade unit is the ratio of the two factors, e.g. trade
 			' = packing (10 × 6 = 60) and consumer = sales (10) give 6. A consumer factor of 0
-			' with a non-zero trade factor throws DivideByZeroException. For kind -1 the count
+			' gives 0. For kind -1 the count
 			' comes from the current quantities instead, and is 0 when there are no trade units.
 			If Not (_mengeartVerbrauchereinheit = -1) Then
 				ergebnis = 0
-				If umrechnungHandelseinheit <> 0 Then ergebnis = umrechnungHandelseinheit / umrechnungVerbrauchereinheit
+				If umrechnungVerbrauchereinheit <> 0 Then ergebnis = umrechnungHandelseinheit / umrechnungVerbrauchereinheit
 			Else
 				ergebnis = 0
 				If _mengeHandelseinheiten <> 0 Then ergebnis = _mengeVerbrauchereinheiten / _mengeHandelseinheiten
