@@ -484,31 +484,36 @@ Partial Public Class EtikettenJob
                     Dim fieldItem = fieldList(item.Name)
                     If fieldItem IsNot Nothing Then
 
-                        fields &= ", " & item.Name
+                        Dim itemValue As String = Nothing
 
                         ' Null and DBNull values are written as NULL, whatever the field type.
                         If IsDBNull(item.Value) Or IsNothing(item.Value) Then
-                            values &= ", NULL"
+                            itemValue = ", NULL"
                         Else
                             Select Case item.Typ
                                 Case UserDefinedFieldType.Bool, UserDefinedFieldType.Enum
-                                    values &= ", " & ConversionHelper.ToInt16(item.Value)
+                                    itemValue = ", " & ConversionHelper.ToInt16(item.Value)
                                 Case UserDefinedFieldType.Long
-                                    values &= ", " & ConversionHelper.ToInt32(item.Value)
+                                    itemValue = ", " & ConversionHelper.ToInt32(item.Value)
                                 Case UserDefinedFieldType.Double
-                                    values &= ", " & Str(item.Value)
+                                    itemValue = ", " & Str(item.Value)
                                 Case UserDefinedFieldType.DateTime
                                     ' Invalid dates are written as NULL rather than as a date
                                     ' literal.
                                     If DateTimeHelper.IsValidDate(item.Value) Then
-                                        values &= ", " & DateTimeHelper.DateToAdo(ConversionHelper.ToDateTime(item.Value))
+                                        itemValue = ", " & DateTimeHelper.DateToAdo(ConversionHelper.ToDateTime(item.Value))
                                     Else
-                                        values &= ", NULL"
+                                        itemValue = ", NULL"
                                     End If
 
                                 Case UserDefinedFieldType.Text
-                                    values &= ", " & ToSqlString(item.Value)
+                                    itemValue = ", " & ToSqlString(item.Value)
                             End Select
+                        End If
+
+                        If itemValue IsNot Nothing Then
+                            fields &= ", " & item.Name
+                            values &= itemValue
                         End If
                     End If
 
