@@ -94,7 +94,7 @@ Partial Public Class EtikettenJob
                 sNVE = BasicFunctions.PalettenID2Versandeinheit(_man, nNVE, lNummernkreis)
             Else
                 ' A shipping unit number passed in is converted back to its pallet number.
-                nNVE = ConversionHelper.ToInt16(BasicFunctions.Versandeinheit2Palettennummer(_man, sNVE))
+                nNVE = ConversionHelper.ToInt32(BasicFunctions.Versandeinheit2Palettennummer(_man, sNVE))
             End If
 
             Dim sMaschinennummer As String
@@ -282,6 +282,7 @@ Partial Public Class EtikettenJob
 
             ' Basistabelle schreiben
             If paletteE.Validate(Nothing, Nothing) = False Then
+                paletteE.Errors.CopyTo(Errors)
                 Return False
             End If
 
@@ -490,7 +491,7 @@ Partial Public Class EtikettenJob
             End If
 
             If bMengeInPositionenVorhanden Then
-                If cMengeBasisManuell = 0 Then
+                If cMengeBasisManuell = 0 AndAlso paletteE.Positionen.Count > 1 Then
                     paletteE.Positionen.Clear()
                 End If
             End If
