@@ -358,7 +358,7 @@ Partial Public Class EtikettenJob
       fromFa.AppendFormat(" LEFT JOIN {0} WITH (ReadUnCommitted)", TblFa)
       fromFa.AppendFormat("  ON {0}.Mandant = abaPalettenEtikettenJobs.Mandant", TblFa)
       fromFa.AppendFormat("  AND {0}.BelID = abaPalettenEtikettenJobs.ProdAuftragNr", TblFa)
-      fromFa.AppendFormat("  AND (ISNULL({0}.IstBeendet, 0) = 0)", TblFa)
+      whereJob.AppendFormat(" AND (ISNULL({0}.IstBeendet, 0) = 0)", TblFa)
     End If
     sql.AppendFormat("SELECT PalettenJob " & " FROM abaPalettenEtikettenJobs WITH (ReadUnCommitted)")
     sql.Append(fromFa.ToString())
