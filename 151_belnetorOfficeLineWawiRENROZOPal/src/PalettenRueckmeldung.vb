@@ -265,6 +265,8 @@ Public Class PalettenRueckmeldung
         ' lPalettenRueckmeldungID, which a new record only receives in the first branch above.
         mSaveChargen()
         mSaveSerienNr()
+
+        Return True
     End Function
 
     Public Function bSetArtikel(ByVal sArtikel As String, ByVal lAuspraegungId As Integer) As Boolean
@@ -274,6 +276,7 @@ Public Class PalettenRueckmeldung
         Try
             sSQL = " SELECT Artikelnummer, Platzid "
             sSQL += " , ELBELORArtikel.Bezeichnung1, ELBELORArtikel.Bezeichnung2, ELBELORArtikel.Lagermengeneinheit "
+            sSQL += " , ELBELORArtikel.Basismengeneinheit "
             sSQL += " , ELBELORArtikel.UmrechnungsFaktorLME, ELBELORArtikel.DezimalstellenBasis "
             sSQL += " , ELBELORArtikel.DezimalstellenLager, ELBELORArtikel.Variante  "
             sSQL += " FROM ELBELORArtikel  WITH (Readuncommitted)"
@@ -293,6 +296,7 @@ Public Class PalettenRueckmeldung
                 Me.sBezeichnung2 = ConversionHelper.ToString(rs("Bezeichnung2"))
 
                 Me.sLagermengeneinheit = ConversionHelper.ToString(rs("Lagermengeneinheit"))
+                Me.sBasismengeneinheit = ConversionHelper.ToString(rs("Basismengeneinheit"))
                 ' The conversion settings must be in place before any quantity is assigned
                 ' through the cMengeBasis or cMengeLager setters.
                 Me.cUmrechnungsFaktorLME = ConversionHelper.ToDecimal(rs("UmrechnungsFaktorLME"))
@@ -320,6 +324,7 @@ Public Class PalettenRueckmeldung
             End If
 
         Catch ex As Exception
+            Throw
         Finally
             ' The recordset is disposed on every path, including both returns.
             DisposeRecordset(rs)
