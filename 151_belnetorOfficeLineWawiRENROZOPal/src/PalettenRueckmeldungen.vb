@@ -209,7 +209,7 @@ Public Class PalettenRueckmeldungen
                         palRueckmeldung.nBelegJahr = nBelegJahr
                     End If
 
-                    Me.Add(palRueckmeldung)
+                    If rumeldePosition Then Me.Add(palRueckmeldung)
 
                 Else
                     Dim artikelnummer As String = ConversionHelper.ToString(rs("Artikelnummer"))
@@ -282,7 +282,7 @@ Public Class PalettenRueckmeldungen
                         palRueckmeldung.nBelegJahr = nBelegJahr
                     End If
 
-                    Me.Add(palRueckmeldung)
+                    If rumeldePosition Then Me.Add(palRueckmeldung)
 
                 Else
                     Dim unterArtikelnummer As String = ConversionHelper.ToString(rs("Element"))
@@ -360,7 +360,9 @@ Public Class PalettenRueckmeldungen
                         oPalRueckmeldung.nBelegJahr = nBelegJahr
                     End If
 
-                    Me.Add(oPalRueckmeldung)
+                    If bDoRueckmeldung Then
+                        Me.Add(oPalRueckmeldung)
+                    End If
                 Else
                     ' The scaled quantity becomes the finished quantity of the sub-order, so
                     ' nested quantities multiply along the chain.
@@ -369,6 +371,7 @@ Public Class PalettenRueckmeldungen
             End While
 
         Catch ex As Exception
+            Throw
         Finally
             ' The reader is released even when reading fails.
             DisposeReader(rs)
@@ -399,6 +402,7 @@ Public Class PalettenRueckmeldungen
             rsc.Close()
             rsc = Nothing
         Catch ex As Exception
+            Throw
         Finally
             DisposeRecordset(rsc)
         End Try
@@ -428,6 +432,7 @@ Public Class PalettenRueckmeldungen
             rsc.Close()
             rsc = Nothing
         Catch ex As Exception
+            Throw
         Finally
             DisposeRecordset(rsc)
         End Try
@@ -475,6 +480,7 @@ Public Class PalettenRueckmeldungen
 
         Dim palRueckList As New List(Of Integer)
         Dim palRueckKeys As New PalettenKeys
+        Dim chargenGesehen As New HashSet(Of String)
 
         Dim bGroupChange As Boolean
 
@@ -596,16 +602,19 @@ Public Class PalettenRueckmeldungen
                 lFaBelPosId = ConversionHelper.ToInt32(reader("FaBelPosId"))
 
 
-                palRueckList.Add(ConversionHelper.ToInt32(reader("PalettenRueckmeldungID")))
+                Dim lPalRueckId As Integer = ConversionHelper.ToInt32(reader("PalettenRueckmeldungID"))
+                If Not palRueckList.Contains(lPalRueckId) Then
+                    palRueckList.Add(lPalRueckId)
 
-                cMengeBasis += ConversionHelper.ToDecimal(reader("MengeBasis"))
-                cMengeLager += ConversionHelper.ToDecimal(reader("MengeLager"))
+                    cMengeBasis += ConversionHelper.ToDecimal(reader("MengeBasis"))
+                    cMengeLager += ConversionHelper.ToDecimal(reader("MengeLager"))
+                End If
 
                 bChargenChanged = False
 
                 ' A batch that has already been seen adds to its existing entry, so the posting
                 ' gets one entry per batch.
-                If Not String.IsNullOrEmpty(ConversionHelper.ToString(reader("Charge"))) Then
+                If Not String.IsNullOrEmpty(ConversionHelper.ToString(reader("Charge"))) AndAlso chargenGesehen.Add(lPalRueckId.ToString() & "|" & ConversionHelper.ToString(reader("Charge"))) Then
 
 
 
@@ -742,6 +751,7 @@ Public Class PalettenRueckmeldungen
     Public Function bSave() As Boolean
 
         Dim oPalRm As PalettenRueckmeldung
+        Dim bRet As Boolean = True
 
         ' Deletions run before saves, so rows replaced by Split are removed before their
         ' replacements are written.
@@ -760,9 +770,12 @@ Public Class PalettenRueckmeldungen
                 oPalRm.nBelegJahr = nBelegJahr
             End If
 
-            oPalRm.bSave()
+            If Not oPalRm.bSave() Then
+                bRet = False
+            End If
         Next
 
+        Return bRet
     End Function
 
     ''' <summary>
@@ -958,6 +971,7 @@ Public Class PalettenRueckmeldungen
                         belegSemaphore2ndTry = _man.MultiUserServiceMain.AquireSemaphore("Beleg", "Beleg speichern " & semaphoreNummer, CType(2, Renlarex.Core.MultiUser.SemaphoreLockMode))
                     Loop While belegSemaphore2ndTry.Failed
 
+                    Tools.DisposeSemaphore(belegSemaphore)
                     belegSemaphore = belegSemaphore2ndTry
                     belegSemaphore2ndTry = Nothing
 
@@ -1022,10 +1036,10 @@ Public Class PalettenRueckmeldungen
                             For Each oApplicationStateInfoItem As Renlarex.OfficeLine.Shared.ApplicationStateInfoItem In oRueckmeldung.Errors
                                 errors.Add(oApplicationStateInfoItem)
                             Next
-                            If bTransaction Then
-                                _man.MainDevice.GenericConnection.RollbackTransaction()
-                                bTransaction = False
-                            End If
+                        End If
+                        If bTransaction Then
+                            _man.MainDevice.GenericConnection.RollbackTransaction()
+                            bTransaction = False
                         End If
                         bRet = False
 
@@ -1234,6 +1248,7 @@ Public Class PalettenRueckmeldungen
                         belegSemaphore2ndTry = _man.MultiUserServiceMain.AquireSemaphore("Beleg", "Beleg speichern " & semaphoreNummer, CType(2, Renlarex.Core.MultiUser.SemaphoreLockMode))
                     Loop While belegSemaphore2ndTry.Failed
 
+                    Tools.DisposeSemaphore(belegSemaphore)
                     belegSemaphore = belegSemaphore2ndTry
                     belegSemaphore2ndTry = Nothing
 
@@ -1325,6 +1340,10 @@ Public Class PalettenRueckmeldungen
 
             End If
 
+            If bTransaction Then
+                _man.MainDevice.GenericConnection.RollbackTransaction()
+                bTransaction = False
+            End If
 
             Return 0
 
