@@ -341,6 +341,9 @@ Public Class VerarbeitenManager
         Dim data As LagerPositionWithPaletten = VerarbeitenDataProvider.GetExecute2LagerPos(_man, faBelId, varianteProduktion)
 
         If data.Menge <= 0 Then
+            If (Not fertigungsAuftrag Is Nothing) Then
+                fertigungsAuftrag.BelegBeenden(faBelId, _man)
+            End If
             Exit Sub
         End If
 
@@ -454,11 +457,15 @@ Public Class VerarbeitenManager
                         End If
                     End If
 
-                    ' Each row adds its base quantity, machine and manufacturing date to the
-                    ' shared booking.
-                    ifabuchung.AddMenge(ConversionHelper.ToDecimal(rs!PalMengeBasis), mitUnterbaugruppen, ConversionHelper.ToString(rs!MaschinenNr), ConversionHelper.ToDateTime(rs!Herstellungsdatum))
+                    ' The first row of each pallet adds its base quantity, machine and
+                    ' manufacturing date to the shared booking.
+                    If change Then ifabuchung.AddMenge(ConversionHelper.ToDecimal(rs!PalMengeBasis), mitUnterbaugruppen, ConversionHelper.ToString(rs!MaschinenNr), ConversionHelper.ToDateTime(rs!Herstellungsdatum))
                 End While
             End Using
+
+            If ifabuchung Is Nothing Then
+                Exit Sub
+            End If
 
             ' The transaction starts only after the reader is disposed. Only the material
             ' withdrawal and the pallet flags are inside it.
@@ -625,6 +632,7 @@ Public Class VerarbeitenManager
                 Dim stateinfo As ApplicationStateInfo = New ApplicationStateInfo()
                 Dim fallbackReopen As Boolean = False
                 Dim fertigungsAuftrag As Beleg = Nothing
+                ifabuchung = Nothing
 
                 If varianteProduktion = Basic.abaEnum.VAR_PROD_BRARARIX Then
                     Dim istBeendet As Boolean = ConversionHelper.ToBoolean(_man.MainDevice.Lookup.GetBoolean("IstBeendet", "ELBELORPpsFaBelege", String.Format("Mandant = {0} AND BelId = {1}", _man.Id, auftrag)))
@@ -646,7 +654,10 @@ Public Class VerarbeitenManager
 
                 If rs.BOF Or rs.EOF Then
                     DisposeRecordset(rs)
-                    Exit Sub
+                    If fallbackReopen Then
+                        fertigungsAuftrag.BelegBeenden(auftrag, _man)
+                    End If
+                    Continue For
                 End If
 
                 waren = New ChargenCollection
@@ -725,19 +736,18 @@ Public Class VerarbeitenManager
                     serialFound = False
                     If Not String.IsNullOrEmpty(ConversionHelper.ToString(rs("Seriennummer"))) Then
                         For Each serien In seriens
-                            Dim neueSerie As New SeriennummernEintrag
-
-                            neueSerie.Seriennummer = ConversionHelper.ToString(serien)
-
-                            If neueSerie.Seriennummer = ConversionHelper.ToString(rs("Seriennummer")) Then
+                            If ConversionHelper.ToString(serien.Seriennummer) = ConversionHelper.ToString(rs("Seriennummer")) Then
                                 serialFound = True
                                 Exit For
                             End If
-
-                            If Not serialFound Then
-                                seriens.Add(neueSerie)
-                            End If
                         Next
+
+                        If Not serialFound Then
+                            Dim neueSerie As New SeriennummernEintrag
+
+                            neueSerie.Seriennummer = ConversionHelper.ToString(rs("Seriennummer"))
+                            seriens.Add(neueSerie)
+                        End If
                     End If
 
                     ' Values other than 2 and 3 leave mitUnterbaugruppen at its previous
@@ -757,7 +767,7 @@ Public Class VerarbeitenManager
                             End If
                         End If
 
-                        ifabuchung.AddMenge(emPalBasis, mitUnterbaugruppen, ConversionHelper.ToString(rs("MaschinenNr")), ConversionHelper.ToDateTime(rs("Herstellungsdatum")))
+                        If newVs Then ifabuchung.AddMenge(emPalBasis, mitUnterbaugruppen, ConversionHelper.ToString(rs("MaschinenNr")), ConversionHelper.ToDateTime(rs("Herstellungsdatum")))
                     End If
 
                     aktPal = aktPal + 1
@@ -1155,6 +1165,7 @@ Public Class VerarbeitenManager
                                 rm.Save(False, True, False)
 
                                 If rm.Errors.NumberOfErrors > 0 Then
+                                    rm.Errors.CopyTo(pal.Errors)
 
                                     If rm.Bag.ExistParameter("CancelSave") Then
 
@@ -1360,6 +1371,7 @@ Public Class VerarbeitenManager
                                 rm.Save(False, True, False)
 
                                 If rm.Errors.NumberOfErrors > 0 Then
+                                    rm.Errors.CopyTo(pal.Errors)
 
                                     If rm.Bag.ExistParameter("CancelSave") Then
 
