@@ -194,7 +194,10 @@ Public Class GesamtFM
             End If
         End If
 
-        _ppsGesamtRms.Add(getGesamtRueckmeldung(faBeleg, lagerPos, datum))
+        Dim gesamtRm = getGesamtRueckmeldung(faBeleg, lagerPos, datum)
+        If gesamtRm IsNot Nothing Then
+            _ppsGesamtRms.Add(gesamtRm)
+        End If
 
     End Sub
 

@@ -11,8 +11,8 @@ Public Class PpsGesamtFMTests
     Private Shared ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
 
     ' VPPS-09: the runner's chain (order, settings, GesamtFM, Prepare, Execute). The total completion itself is made by
-    ' PPSIntegration.PPSGesamtfertigmeldung, which stops at the PPS module licence (PPSAvailable): no completion, the
-    ' execution ends with an error and rolls back, nothing is booked.
+    ' PPSIntegration.PPSGesamtfertigmeldung, which stops at the PPS module licence (PPSAvailable): no completion in the
+    ' list, the execution books nothing.
     <Fact>
     Public Sub GesamtFM_Run_StopsAtPpsLicence_NothingBooked()
         Dim file = NewPpsFile()
@@ -22,8 +22,8 @@ Public Class PpsGesamtFMTests
                          "--then", "belnetor.OfficeLine.Integration.Pps.GesamtFM.new", "$2",
                          "--then", "$3.Prepare", "1001", "0", "--then", "$3.PpsGesamtRms", "--then", "$3.Execute", "--then", "$3.Errors")
         Assert.Contains("MaterialZugangArt=" & Rueckmeldung.MaterialZugangArten.Zugang.ToString() & ", MaterialZeitBuchungsArt=", out)   ' a value of several names
-        Assert.Contains("$5 $3.PpsGesamtRms = [null]", out)
-        Assert.DoesNotContain("$7 $3.Errors = []", out)
+        Assert.Contains("$5 $3.PpsGesamtRms = []", out)
+        Assert.Contains("$7 $3.Errors = []", out)
         Assert.Contains("Rows written: none", out)
         Using man = Open(file)
             Assert.Equal(0, CInt(man.MainDevice.Lookup.GetValue("COUNT(*)", "ELBELORPpsRueckmeldungen", "Mandant = 1")))
