@@ -88,7 +88,7 @@ Public Class RetrogradConfigGesamtRM
     ' Fertigungsart is not "FF".
     MitFertigMeldung = (MaterialZugangArt = Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung.MaterialZugangArten.Zugang AndAlso faBeleg.Fertigungsart <> "FF")
 
-    GetBuchenModus(faBeleg)
+    _retrogradBuchenModus = GetBuchenModus(faBeleg)
   End Sub
 
   ''' <summary>
