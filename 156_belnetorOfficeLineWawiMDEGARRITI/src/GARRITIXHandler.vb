@@ -80,8 +80,11 @@ Public Class GARRITIXHandler
                         ' save handler returns without updating releases. The flag is removed
                         ' right after, and the release is built below instead.
                         ctx.Mandant.ParameterBag.ShortValues("abaMdeFreigabeIgnoreGARRITIX") = -1
-                        fa.Save()
-                        ctx.Mandant.ParameterBag.RemoveParameter("abaMdeFreigabeIgnoreGARRITIX")
+                        Try
+                            fa.Save()
+                        Finally
+                            ctx.Mandant.ParameterBag.RemoveParameter("abaMdeFreigabeIgnoreGARRITIX")
+                        End Try
                     End If
 
                     ' Releases are only built for production type "EF" orders that have no
