@@ -67,7 +67,7 @@ Public Class GARRITIXHandler
                     Dim aWawiContext As GarritixContextLagerbuchung = context
 
                     ' Bookings without a movement type are not checked and pass with True.
-                    If String.IsNullOrWhiteSpace(aWawiContext.LagerplatzBuchung.Bewegungsart) Then
+                    If String.IsNullOrWhiteSpace(aWawiContext.LagerplatzBuchung.Bewegungsart) AndAlso (aWawiContext.LagerplatzBuchung.Lagerbewegungsart Is Nothing OrElse String.IsNullOrWhiteSpace(aWawiContext.LagerplatzBuchung.Lagerbewegungsart.Bewegungsart)) Then
                         aTreffer = True
 
                         Return aTreffer
