@@ -163,7 +163,7 @@ Public Class BasicFunctions
         ' Without a reference document there is nothing to carry over, and the flag stays 0.
         If beleg.HandleReferenzbeleg = 0 Then Exit Sub
 
-        Dim auftragBelId As Integer = GetAuftragsbeleg(man, beleg.HandleReferenzbeleg)
+        Dim auftragBelId As Integer = GetAuftragsbeleg(man, beleg.HandleReferenzbeleg, VKEK)
         Try
 
             'Belegkennzeichen Auftragsbeleg selektieren
@@ -295,26 +295,26 @@ Public Class BasicFunctions
     ''' first row is the qualifying document farthest up the chain. For a chain A(0) → B(1) →
     ''' C(2) where A and B qualify, B's BelID is returned. If none qualify, the result is 0.
     ''' </summary>
-    Private Shared Function GetAuftragsbeleg(ByVal man As Mandant, ByVal referenzBelId As Integer) As Integer
+    Private Shared Function GetAuftragsbeleg(ByVal man As Mandant, ByVal referenzBelId As Integer, ByVal vkek As String) As Integer
         Dim sb As New StringBuilder
         sb.Append("WITH Auftraege (Belegkennzeichen, Belegart, Belegjahr, Belegnummer, BelID, ReferenzBelID, Mandant, GGBestellt, GGBestelltWirkung, NestedLevel) AS " _
                 & "( " _
                 & "    SELECT b.Belegkennzeichen, b.Belegart, b.Belegjahr, b.Belegnummer, b.BelID, b.ReferenzBelID " _
                 & "    , b.Mandant, ba.GGBestellt, ba.GGBestelltWirkung, 0 AS NestedLevel " _
-                & "    FROM KHKVKBelege AS b  " _
-                & "    INNER JOIN KHKVKBelegarten AS ba " _
+                & "    FROM KHK" & vkek & "Belege AS b  " _
+                & "    INNER JOIN KHK" & vkek & "Belegarten AS ba " _
                 & "      ON ba.Kennzeichen = b.Belegkennzeichen")
 
         sb.AppendFormat("     WHERE b.BelID = {0} " _
                 & "     AND b.Mandant = {1}", referenzBelId, man.Id)
 
         ' The recursion stops where ReferenzBelID is 0 or the referenced BelID has no row in
-        ' KHKVKBelege.
+        ' the document table.
         sb.Append("     UNION ALL " _
                 & "    SELECT b.Belegkennzeichen, b.Belegart, b.Belegjahr, b.Belegnummer, b.BelID, b.ReferenzBelID " _
                 & "    , b.Mandant, ba.GGBestellt, ba.GGBestelltWirkung, NestedLevel + 1 " _
-                & "    FROM KHKVKBelege AS b  " _
-                & "    INNER JOIN KHKVKBelegarten AS ba " _
+                & "    FROM KHK" & vkek & "Belege AS b  " _
+                & "    INNER JOIN KHK" & vkek & "Belegarten AS ba " _
                 & "      ON ba.Kennzeichen = b.Belegkennzeichen " _
                 & "    INNER JOIN Auftraege " _
                 & "        ON Auftraege.Mandant = b.Mandant " _
