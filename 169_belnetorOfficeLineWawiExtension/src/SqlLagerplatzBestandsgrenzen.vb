@@ -214,8 +214,8 @@ Public Class SqlLagerplatzBestandsgrenzen
             clause = StringHelper.ReplaceString(clause, "lg", "abaLagerplatzbestandsGrenzen")
             clause = StringHelper.ReplaceString(clause, "p", "ELBELORLagerplaetze")
             clause = StringHelper.ReplaceString(clause, "o", "ELBELORLagerorte")
-            clause = StringHelper.ReplaceString(clause, "a", "ELBELORArtikel")
             clause = StringHelper.ReplaceString(clause, "ag", "ELBELORArtikelgruppen")
+            clause = StringHelper.ReplaceString(clause, "a", "ELBELORArtikel")
             sClause = SqlStrings.ClauseAnd(sClause, clause, True)
         End If
         sbSql.Append(" WHERE " & sClause)
@@ -288,11 +288,7 @@ Public Class SqlLagerplatzBestandsgrenzen
             sbSql.Append(" 	, o.USER_MdeKomPrio")
         End If
         sbSql.Append(" 	, isnull(lg.Standort, o.USER_Standort) as USER_Standort")
-        If hatPrio Then
-            sbSql.Append(" 	, isnull(p.USER_Kommissionierzone, o.USER_Kommissionierzone) as USER_Kommissionierzone")
-        Else
-            sbSql.Append(" 	, null as USER_Kommissionierzone")
-        End If
+        sbSql.Append(" 	, isnull(p.USER_Kommissionierzone, o.USER_Kommissionierzone) as USER_Kommissionierzone")
         sbSql.Append(" 	, (SELECT TOP 1  o2.Lagerkennung FROM ELBELORLagerorte o2")
         sbSql.Append("         WHERE o2.Mandant = lg.Mandant And o2.USER_Standort = isnull(lg.Standort, o.USER_Standort)")
         sbSql.Append(" 		ORDER BY ")
