@@ -141,7 +141,7 @@ Public Class abaVersandart
 		_versendungsart = Konstanten.Versandarten.Einzelversand
 		For Each prop In UserProperties
 			' A failing field is skipped so the remaining fields are still reset.
-			Try : prop.Value = VariantType.Empty : Catch : End Try
+			Try : prop.Value = DBNull.Value : Catch : End Try
 		Next
 	End Sub
 
