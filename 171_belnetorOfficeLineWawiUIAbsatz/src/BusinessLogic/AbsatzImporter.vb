@@ -603,11 +603,11 @@ Namespace BusinessLogic
 				If belegItem.LfdPlannummer > 1 Then
 					If Renlarex.Core.Tools.Info.IsNullOrEmpty(ImportPlan.Plannummer) Then
 						If String.Equals(belegItem.Plan.Plannummer, String.Format(My.Resources.Resources.defaultPlannummer_X0, _importId), StringComparison.InvariantCultureIgnoreCase) Then
-							belegItem.Plan.Plannummer = String.Format("{0}.{1}", belegItem.Plan.Plannummer, belegItem.LfdPlannummer)
+							belegItem.Plan.Plannummer = String.Format("{0}.{1}", Left(belegItem.Plan.Plannummer, 20 - (belegItem.LfdPlannummer.ToString.Length + 1)), belegItem.LfdPlannummer)
 						End If
 					Else
 						If String.Equals(belegItem.Plan.Plannummer, ImportPlan.Plannummer, StringComparison.InvariantCultureIgnoreCase) Then
-							belegItem.Plan.Plannummer = String.Format("{0}.{1}", belegItem.Plan.Plannummer, belegItem.LfdPlannummer)
+							belegItem.Plan.Plannummer = String.Format("{0}.{1}", Left(belegItem.Plan.Plannummer, 20 - (belegItem.LfdPlannummer.ToString.Length + 1)), belegItem.LfdPlannummer)
 						End If
 					End If
 					If Renlarex.Core.Tools.Info.IsNullOrEmpty(ImportPlan.Matchcode) Then
@@ -633,7 +633,7 @@ Namespace BusinessLogic
 				' Daten korrigieren
 				With belegItem.Plan
 					' The truncation runs after the suffix is appended, so the ".n" suffix counts
-					' toward the 20- and 50-character limits.
+					' toward the 50-character limits; the plan number was shortened before its suffix.
 					If .Plannummer.Length > 20 Then
 						.Plannummer = Left(.Plannummer, 20)
 					End If
