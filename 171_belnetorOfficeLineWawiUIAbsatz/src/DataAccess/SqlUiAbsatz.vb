@@ -85,7 +85,7 @@ Public Class SqlUiAbsatz
                                 ' Int16 and Int32 are both written as plain integer literals.
                                 clause.AppendFormat(" AND ({0} = {1})", colName, ConversionHelper.ToInt32(rsUiKopf.GetValue(fld)))
                             Case GetType(Decimal).Name
-                                clause.AppendFormat(" AND ({0} = {1})", colName, ConversionHelper.ToDecimal(rsUiKopf.GetValue(fld)))
+                                clause.AppendFormat(" AND ({0} = {1})", colName, ConversionHelper.ToDecimal(rsUiKopf.GetValue(fld)).ToString(System.Globalization.CultureInfo.InvariantCulture))
                             Case Else
                                 clause.AppendFormat(" AND ({0} = {1})", colName, SqlStrings.ToSqlString(rsUiKopf.GetString(fld)))
                         End Select
