@@ -986,13 +986,12 @@ Public Class BasicFunctions
         cmd.AppendInParameter("FibuTan", GetType(Integer), fibuTan)
         cmd.AppendInParameter("Memo", GetType(String), memo)
 
-        ' If the update fails, the exception goes no further and the sub returns normally; the
-        ' reverse sub rethrows instead.
+        ' If the update fails, the exception is passed on to the caller, as in the reverse sub.
         Try
             cmd.ExecuteNonQuery()
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
