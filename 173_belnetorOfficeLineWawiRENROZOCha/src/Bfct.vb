@@ -33,7 +33,7 @@ Module Bfct
     ''' returns False. If retry is False, the outcome of the first attempt is returned without any
     ''' message.
     ''' </summary>
-    Public Function LockSemaphore(ByVal man As Mandant, ByVal semaphore As Renlarex.Core.MultiUser.Semaphore, ByVal name As String, ByVal atom As String, Optional ByVal nMode As Renlarex.Core.MultiUser.SemaphoreLockMode = Renlarex.Core.MultiUser.SemaphoreLockMode.Write, Optional ByVal retry As Boolean = True) As Boolean
+    Public Function LockSemaphore(ByVal man As Mandant, ByRef semaphore As Renlarex.Core.MultiUser.Semaphore, ByVal name As String, ByVal atom As String, Optional ByVal nMode As Renlarex.Core.MultiUser.SemaphoreLockMode = Renlarex.Core.MultiUser.SemaphoreLockMode.Write, Optional ByVal retry As Boolean = True) As Boolean
         semaphore = CType(man.MultiUserServiceMain, Renlarex.Core.MultiUser.ISemaphoreService).AquireSemaphore(name, atom, nMode)
 
         If retry Then
@@ -218,9 +218,9 @@ ERR_Handler:
                     tmpdate = ConversionHelper.ToDateTime(pb.ObjectValues("KeyValue"))
                     'Abfragen, ob Verfallsdatum bereits existiert und ob es überschrieben werden soll
                     Dim verfallsdatumCe As DateTime = BasicFunctions.LookupChargeVerfallsdatum(man, artikel, auspraegungId, charge)
-                    ' The stored expiry is compared with the value passed in, not with the new
-                    ' entry. If the user answers No, the passed-in date is kept.
-                    If (Renlarex.Core.Tools.DateTimeHelper.IsValidDate(verfallsdatumCe) AndAlso (verfallsdatumCe <> verfallsdatum)) Then
+                    ' The stored expiry is compared with the new entry. If the user answers No,
+                    ' the passed-in date is kept.
+                    If (Renlarex.Core.Tools.DateTimeHelper.IsValidDate(verfallsdatumCe) AndAlso (verfallsdatumCe <> tmpdate)) Then
                         If MessageBox.Show(String.Format("Die Charge enthält bereits das Verfallsdatum '{0}'. Möchten Sie den Vorgang fortsetzen?", verfallsdatumCe.Date), "Verfallsdatum", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                             ' Ergebnis zurückgeben
                             verfallsdatum = tmpdate
@@ -239,7 +239,7 @@ ERR_Handler:
                     If verweildauer = 2 Then ' 2 = Verweildauer  vom Hersteller
                         Dim verweilZeit As Integer = man.MainDevice.GenericConnection.Lookup.GetInt32("USER_VerweildauerHersteller", "ELBELORArtikel WITH (ReadUnCommitted)", artikelFilter)
                         'Prüfen ob das Verfallsdatum - Verweildauer < heute ist
-                        If (DateAdd(DateInterval.Day, (verweilZeit * -1), CDate(verfallsdatum)) <= Date.Today) Then
+                        If (verfallsdatum <> Date.MinValue AndAlso DateAdd(DateInterval.Day, (verweilZeit * -1), CDate(verfallsdatum)) <= Date.Today) Then
                             If (MessageBox.Show(String.Format("Das Verfallsdatum abzüglich der Restlaufzeit ist kleiner als das heutige Datum." & vbCrLf & "Möchten Sie trotzdem fortfahren?"), "Prüfung MHD-Restlaufzeit", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.No) Then
                                 ' Answering No resets the result and the date and clears bAbbruch.
                                 ' The dialog is then shown again. The loop only ends when the
