@@ -43,12 +43,13 @@ Public Class ChargeHelper
             If r.Read() Then
                 fill(r)
             Else
-                ' This exception and any query error are swallowed by the empty Catch below. The
-                ' constructor therefore never fails, and an unknown batch yields an object with
-                ' only default values.
+                ' This exception and any query error are passed on by the Catch below. The
+                ' constructor therefore fails for an unknown batch instead of yielding an object
+                ' with only default values.
                 Throw New NullReferenceException(String.Format(My.Resources.NLS_LoadFailed, "ChargeHelper", artikelnummer & ":" & charge))
             End If
         Catch ex As Exception
+            Throw
         Finally
 
             ' Runs on success and on every caught error, so the reader is released on both paths.
