@@ -59,7 +59,7 @@ Public Class ChargenAnalysenDataProvider
             Dim cmd = ChargenAnalysenSql.RefreshToleranzCommand(man, chargenAnalyse)
             Using rdr = cmd.ExecuteReader()
                 If rdr.Read() Then
-                    If Object.Equals(DBNull.Value, rdr.GetInt16("GetInToleranz")) Then
+                    If rdr.IsDBNull("GetInToleranz") Then
                         chargenAnalyse.SetIstAusserToleranz(Nothing)
                     Else
                         ' The query returns an in-tolerance flag, and the property holds the
