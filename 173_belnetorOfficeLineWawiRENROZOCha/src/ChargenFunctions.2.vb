@@ -106,6 +106,8 @@ Partial Public Class ChargenFunctions
                         ' Nothing for a DateTime is DateTime.MinValue. Callers see "no date", with
                         ' the reason in errors.
                         Return Nothing
+                    Else
+                        mhdEinheit = ""
                     End If
             End Select
 
@@ -278,7 +280,7 @@ Partial Public Class ChargenFunctions
                 Do ' bei gültig
                     If ConversionHelper.ToBoolean(Bfct.InputVerfallsdatum(man, artikel, 0, "", verfallsdatum)) Then
                         ' mindestens haltbarkeitsdauer an Verfall einstellen
-                        If mhdDauerMax > 0 Then
+                        If mhdDauerMax > 0 AndAlso Not String.IsNullOrEmpty(mhdEinheit) Then
                             If DateDiff(mhdEinheit, produktionsdatum, verfallsdatum) > mhdDauerMax Then
                                 vd = DateAdd(mhdEinheit, CType(mhdDauerMax, Double), produktionsdatum)
                                 msg = String.Format(My.Resources.ErrMhdGroesserHaltbarkeitsdauerMaxMhdX0, vd.ToShortDateString())
@@ -303,7 +305,7 @@ Partial Public Class ChargenFunctions
                             Exit Do
                         End If
                     Else ' wenn kein gültiges Datum eingegeben wurde (Eingabedialog beendet) -> retval nicht erlaubt bei manuelle Datumseingabe
-                        If IsDate(datumStr) Then
+                        If DateTimeHelper.IsValidDate(datumStr) AndAlso datumStr <> DateTime.MinValue Then
                             verfallsdatum = datumStr
                         Else
                             verfallsdatum = DateTime.MinValue
@@ -608,6 +610,7 @@ Partial Public Class ChargenFunctions
             BasicFunctions.SetStatusOffenerPostenReverse(man, artikel, auspraegungId, charge)
 
         Catch ex As Exception
+            Bfct.DisposeReader(r)
             Throw
 
         End Try
