@@ -87,6 +87,7 @@ Partial Public Class ChargenFunctions
           countUpdatedSub = 0
           PaletteSperrgrundAendern(man, freigabe, sperrgrund, sperrgrundBezeichnung, massnahme, kommentar, sendEmail, True, False, errors, readerPaletten.GetValue("Versandeinheit"), readerPaletten.GetInt16("Belegjahr"), "", False, countUpdatedSub)
           countUpdatedSuper += countUpdatedSub
+          countUpdated += countUpdatedSub
         Loop
         Bfct.DisposeReader(readerPaletten)
 
@@ -167,6 +168,8 @@ Partial Public Class ChargenFunctions
 
     Finally
       Bfct.DisposeReader(readerPallettenSperren)
+      Bfct.DisposeReader(readerPaletten)
+      Bfct.DisposeReader(readerChargen)
     End Try
 
   End Sub
@@ -236,6 +239,7 @@ Partial Public Class ChargenFunctions
 
           PaletteSonderfreigabeAendern(man, aktiv, sonderfreigabe, sonderfreigabeBezeichnung, True, False, errors, readerPaletten.GetValue("Versandeinheit"), readerPaletten.GetInt16("Belegjahr"), "", False, countUpdatedSub)
           countUpdatedSuper += countUpdatedSub
+          countUpdated += countUpdatedSub
         Loop
         Bfct.DisposeReader(readerPaletten)
 
