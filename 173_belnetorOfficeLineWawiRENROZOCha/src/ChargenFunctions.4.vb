@@ -357,9 +357,9 @@ Partial Public Class ChargenFunctions
 			End If
 
 			sperrgrundCount1 = PalettenFreigabeDataProvider.PaletteCountSperrgruende(man, versandeinheit, belegjahr)
-			' The count is the net change in blocking reasons. For example, 1 before and 0 after
-			' gives 1.
-			countUpdated = System.Math.Abs(sperrgrundCount1 - sperrgrundCount0)
+			' The count is the deactivated special releases plus the net change in blocking
+			' reasons. For example, 1 before and 0 after gives 1.
+			countUpdated = sonderfreigabeCount + System.Math.Abs(sperrgrundCount1 - sperrgrundCount0)
 
 			If transStarted Then
 				CType(man.MainDevice, GenericDevice).GenericConnection.CommitTransaction()
@@ -370,6 +370,7 @@ Partial Public Class ChargenFunctions
 			BasicFunctions.LogError(ex, errors)
 			Throw
 		Finally
+			Bfct.DisposeReader(reader)
 			If transStarted Then
 				CType(man.MainDevice, GenericDevice).GenericConnection.RollbackTransaction()
 				transStarted = False
