@@ -272,10 +272,14 @@ Partial Public Class ChargenFunctions
                            ' Fertigungsauftragsmenge berücksichtigen
                            If sollmengeFA >= chargenwechselNachMenge Then
                                Dim divRest As Integer
-                               ' Decimal.ToInt32 truncates both quantities before dividing, so
-                               ' only whole repetitions count. Example: sollmengeFA 1050 and
+                               ' From one unit up, Decimal.ToInt32 truncates both quantities before
+                               ' dividing, so only whole repetitions count. Example: sollmengeFA 1050 and
                                ' chargenwechselNachMenge 200 give erfaWiederholung 5.
-                               erfaWiederholung = DivRem(Decimal.ToInt32(sollmengeFA), Decimal.ToInt32(chargenwechselNachMenge), divRest)
+                               If chargenwechselNachMenge >= 1D Then
+                                   erfaWiederholung = DivRem(Decimal.ToInt32(sollmengeFA), Decimal.ToInt32(chargenwechselNachMenge), divRest)
+                               Else
+                                   erfaWiederholung = Decimal.ToInt32(Decimal.Truncate(sollmengeFA / chargenwechselNachMenge))
+                               End If
                                ' The remainder is taken from the unrounded product. In the
                                ' example: 1050 - 5 * 200 = 50.
                                restMenge = sollmengeFA - erfaWiederholung * chargenwechselNachMenge
