@@ -340,6 +340,9 @@ Partial Public Class ChargenFunctions
                 If Not DateTimeHelper.IsValidDate(dtAuslieferterminZentrallager.Date) Then dtAuslieferterminZentrallager = Nothing
                 If Not DateTimeHelper.IsValidDate(dtAuslieferterminVerkaufsstelle.Date) Then dtAuslieferterminVerkaufsstelle = Nothing
                 If Not DateTimeHelper.IsValidDate(dtAuslieferdatum.Date) Then dtAuslieferdatum = Nothing
+                chargenItem.AuslieferterminHersteller = dtAuslieferterminHersteller
+                chargenItem.AuslieferterminZentrallager = dtAuslieferterminZentrallager
+                chargenItem.AuslieferterminVerkaufsstelle = dtAuslieferterminVerkaufsstelle
 
             End If
 
