@@ -167,8 +167,9 @@ Partial Public Class ChargenFunctions
 				Or chargennummerRegel = abaEnumChargen.ChargennummerRegelnArtikel.ChargennummerRegelArtikel Then
 
 					' The duplicate check covers both an accepted user number and a
-					' queue-generated one. On a hit, the whole rule runs again with the same
-					' inputs after done and numericOk are reset. The recursion ends only once
+					' queue-generated one. On a hit, the whole rule runs again without the
+					' default after done and numericOk are reset, so the queue draws a new
+					' number. The recursion ends only once
 					' ChargeExist reports the number as free, and a cancel set inside it
 					' propagates back through the ByRef flag.
 					If BasicFunctions.ChargeExist(man, artikel, auspraegungId, result) Then
@@ -177,7 +178,7 @@ Partial Public Class ChargenFunctions
 						' by starting over: clear flag 'done' and call recursive to generate new special charge
 						done = False
 						numericOk = False
-						result = CreateChargeNumerischeRegel(man, artikel, auspraegungId, chargeDefault, chargennummerRegel, chargenPraefix, chargenSuffix, done, cancel, errors)
+						result = CreateChargeNumerischeRegel(man, artikel, auspraegungId, String.Empty, chargennummerRegel, chargenPraefix, chargenSuffix, done, cancel, errors)
 					End If
 				End If
 			End If
@@ -324,6 +325,8 @@ Partial Public Class ChargenFunctions
 
 #Region "Artikel Stückliste"
 
+	<System.ThreadStatic()> Private Shared stuecklistePfad As HashSet(Of String)
+
 	''' <summary>
 	''' This appends component article numbers depth-first: each element follows its parent in
 	''' Sortierung order and is immediately followed by its own components. Only the top level is
@@ -332,9 +335,13 @@ Partial Public Class ChargenFunctions
 	''' </summary>
 	Private Shared Sub ArtikelGetStueckliste(ByVal man As Renlarex.OfficeLine.Engine.Mandant, ByVal artikel As String, ByVal auspraegungId As Integer, ByVal stueckliste As Collection)
 
+		Dim imPfad As Boolean = False
 		Try
 			If Info.IsNullOrEmpty(artikel) Then Exit Sub
 			If stueckliste Is Nothing Then Exit Sub
+			If stuecklistePfad Is Nothing Then stuecklistePfad = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+			If Not stuecklistePfad.Add(artikel) Then Exit Sub
+			imPfad = True
 
 			Dim stuecklistenArtikel As String
 			Dim sql As StringBuilder
@@ -352,7 +359,7 @@ Partial Public Class ChargenFunctions
 					' sub-lists therefore appears once per use.
 					stueckliste.Add(stuecklistenArtikel)
 
-					' error: recursion infinite !!
+					' an article already on the current path is not expanded again
 					' sample: K12 mit K21000; K21000 mit K12 -> Rekursion
 
 					ArtikelGetStueckliste(man, stuecklistenArtikel, 0, stueckliste)
@@ -361,6 +368,8 @@ Partial Public Class ChargenFunctions
 
 		Catch ex As Exception
 			Bfct.CatchException(ex, "", MsgBoxStyle.OkOnly)
+		Finally
+			If imPfad Then stuecklistePfad.Remove(artikel)
 		End Try
 
 	End Sub
