@@ -196,7 +196,7 @@ Partial Public Class ChargenFunctions
                                           ByVal errors As ApplicationStateInfo) As ChargenItem
         ' Loads the mandant's "Charge" user field definitions itself, so callers pass none.
         ' The second argument is False here, while CreateCharge and InsertCharge pass True.
-        Return CreateChargenItemIntern(man, False, abaEnum.SECURITY_APPS.OL_CHARGE, chargenItem, chargenItem.Charge, False, man.UserDefinedFieldManager.GetUserDefinedFields("Charge"), errors, True)
+        Return CreateChargenItemIntern(man, False, abaEnum.SECURITY_APPS.OL_CHARGE, chargenItem, If(Info.IsNullOrEmpty(chargeDefault), chargenItem.Charge, chargeDefault), False, man.UserDefinedFieldManager.GetUserDefinedFields("Charge"), errors, True)
     End Function
 
     ''' <summary>
@@ -215,7 +215,7 @@ Partial Public Class ChargenFunctions
                                           ByVal chargeDefault As String,
                                           ByVal errors As ApplicationStateInfo) As ChargenItem
         ' Same as GenerateCharge, but with the security application supplied by the caller.
-        Return CreateChargenItemIntern(man, False, securityApp, chargenItem, chargenItem.Charge, False, man.UserDefinedFieldManager.GetUserDefinedFields("Charge"), errors, True)
+        Return CreateChargenItemIntern(man, False, securityApp, chargenItem, If(Info.IsNullOrEmpty(chargeDefault), chargenItem.Charge, chargeDefault), False, man.UserDefinedFieldManager.GetUserDefinedFields("Charge"), errors, True)
     End Function
 
     ''' <summary>
