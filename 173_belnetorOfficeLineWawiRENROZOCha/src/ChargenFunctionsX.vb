@@ -75,6 +75,10 @@ Partial Public Class ChargenFunctions
             ' and the function returns False.
             If (countCheck = True) Then
                 errors.AppendError(5103, StringHelper.ReplaceString(BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, LoadResString(1103)), nve))
+                If ownTrans Then
+                    man.MainDevice.GenericConnection.RollbackTransaction()
+                    ownTrans = False
+                End If
                 Exit Function
             End If
 
@@ -438,8 +442,8 @@ Partial Public Class ChargenFunctions
         'alle Spalten sammeln die einen UserDefinedField-Wert haben
         For Each userField As UserDefinedField In belegPosition.UserProperties
             For Each udf As UserDefinedField In userDefinedFieldColl
-                ' A field matches when a Charge user field name contains its name.
-                If Not udf.Name.Contains(userField.Name) Then Continue For
+                ' A field matches when a Charge user field has the same name.
+                If Not String.Equals(udf.Name, userField.Name, StringComparison.Ordinal) Then Continue For
 
                 If sqlSet.Length > 0 Then sqlSet.Append(", ")
                 ' Only column names go into the SQL text. Values are always sent as parameters.
@@ -473,7 +477,7 @@ Partial Public Class ChargenFunctions
                 ' parameter.
                 For Each userField As UserDefinedField In belegPosition.UserProperties
                     For Each udf As UserDefinedField In userDefinedFieldColl
-                        If Not udf.Name.Contains(userField.Name) Then Continue For
+                        If Not String.Equals(udf.Name, userField.Name, StringComparison.Ordinal) Then Continue For
 
                         'Datentyp des Merkmals gegen den Datentyp im Userfield abprüfen.
                         Select Case userField.Typ
