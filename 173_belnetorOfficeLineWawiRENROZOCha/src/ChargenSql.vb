@@ -232,8 +232,8 @@ Public Class ChargenSql
         sb.Append("  END AS Ressource")
         ' Feedback without batch rows gets '*', so all of it groups into one line per resource.
         sb.Append(", ISNULL(ELBELORPpsRueckmeldungenChargen.Charge, '*') AS Charge")
-        sb.Append(", CASE WHEN ELBELORPpsRueckmeldungen.Typ IN (1) THEN CONVERT(money, (DATEDIFF(SECOND, ELBELORPpsRueckmeldungen.DatumZeitStart, ELBELORPpsRueckmeldungen.DatumZeitEnde) / 60.00) / 24.00) ELSE 0 END AS AnzahlStundenArbeitsplatz")
-        sb.Append(", CASE WHEN ELBELORPpsRueckmeldungen.Typ IN (5) THEN CONVERT(money, (DATEDIFF(SECOND, ELBELORPpsRueckmeldungen.DatumZeitStart, ELBELORPpsRueckmeldungen.DatumZeitEnde) / 60.00) / 24.00) ELSE 0 END AS AnzahlStundenStillstand")
+        sb.Append(", CASE WHEN ELBELORPpsRueckmeldungen.Typ IN (1) THEN CONVERT(money, (DATEDIFF(SECOND, ELBELORPpsRueckmeldungen.DatumZeitStart, ELBELORPpsRueckmeldungen.DatumZeitEnde) / 60.00) / 60.00) ELSE 0 END AS AnzahlStundenArbeitsplatz")
+        sb.Append(", CASE WHEN ELBELORPpsRueckmeldungen.Typ IN (5) THEN CONVERT(money, (DATEDIFF(SECOND, ELBELORPpsRueckmeldungen.DatumZeitStart, ELBELORPpsRueckmeldungen.DatumZeitEnde) / 60.00) / 60.00) ELSE 0 END AS AnzahlStundenStillstand")
         sb.Append(", CASE WHEN ELBELORPpsRueckmeldungen.Typ = 1")
         sb.Append("            THEN (ISNULL(ELBELORPpsRueckmeldungen.IstLokostenBetriebGes, 0) + ISNULL(ELBELORPpsRueckmeldungen.IstApkostenBetriebGes, 0))")
         ' A type 2 row with a batch carries the consumed batch's stored cost per unit into this
