@@ -46,13 +46,16 @@ Public Class ChargenWareneinsatzDataProvider
         ' The fill statement can run longer than the default command timeout, so the timeout is
         ' switched off only around this call.
         man.MainDevice.GenericConnection.ConnectionSettings.NoTimeout = True
-        query.ExecuteNonQuery()
-        man.MainDevice.GenericConnection.ConnectionSettings.NoTimeout = False
+        Try
+          query.ExecuteNonQuery()
+        Finally
+          man.MainDevice.GenericConnection.ConnectionSettings.NoTimeout = False
+        End Try
 
         ende = Now
         nach = Now
         If Bfct.IsDebugMode() Then
-          Dim msg As String = String.Format("Dauer der Datenaufbereitung: {1}{0}SQL-Abfrage:  Sekunden{0}insgesamt: {2} Sekunden", Environment.NewLine, CStr(DateDiff("s", start, ende)), CStr(DateDiff("s", start, nach)))
+          Dim msg As String = String.Format("Dauer der Datenaufbereitung:{0}SQL-Abfrage: {1} Sekunden{0}insgesamt: {2} Sekunden", Environment.NewLine, CStr(DateDiff("s", start, ende)), CStr(DateDiff("s", start, nach)))
           Debug.Print(msg)
         End If
         Return True
