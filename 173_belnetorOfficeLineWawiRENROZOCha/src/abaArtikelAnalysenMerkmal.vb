@@ -462,7 +462,8 @@ Public Class abaArtikelAnalysenMerkmal
 
             If err = False Then
                 'Bewertungen löschen
-                clause = Me.getClause
+                clause = New StringBuilder
+                clause.AppendFormat("(Mandant = {0}) AND (Artikelnummer = {1}) AND (AuspraegungID = {2}) AND (MerkmalID = {3})", _man.Id, SqlStrings.ToSqlString(artikelnummer), auspraegungId, merkmalID)
                 sql = New StringBuilder
                 sql.AppendFormat("DELETE FROM {0}", "abaArtikelAnalysenMerkmaleBew")
                 sql.AppendFormat(" WHERE {0}", clause.ToString)
@@ -476,7 +477,8 @@ Public Class abaArtikelAnalysenMerkmal
 
             If err = False Then
                 'Wiederholungen löschen
-                clause = Me.getClause
+                clause = New StringBuilder
+                clause.AppendFormat("(Mandant = {0}) AND (Artikelnummer = {1}) AND (AuspraegungID = {2}) AND (MerkmalID = {3})", _man.Id, SqlStrings.ToSqlString(artikelnummer), auspraegungId, merkmalID)
                 sql = New StringBuilder
                 sql.AppendFormat("DELETE FROM {0}", "abaArtikelAnalysenMerkmaleWdh")
                 sql.AppendFormat(" WHERE {0}", clause.ToString)
@@ -520,6 +522,7 @@ Public Class abaArtikelAnalysenMerkmal
     Public Function Load(ByVal artikelnummer As String, ByVal auspraegungID As Integer, ByVal merkmalID As Integer, ByVal deep As Boolean, ByVal errors As Renlarex.OfficeLine.Shared.ApplicationStateInfo) As Boolean
         Dim clause As StringBuilder = New StringBuilder
         Dim sql As StringBuilder = New StringBuilder
+        Dim rs As IGenericRecordset = Nothing
 
         Try
             If String.IsNullOrEmpty(artikelnummer) Then
@@ -529,7 +532,6 @@ Public Class abaArtikelAnalysenMerkmal
                 Throw New ArgumentException("MerkmalID")
             End If
 
-            Dim rs As IGenericRecordset
             Dim err As Boolean = False
 
             If errors Is Nothing Then
@@ -631,6 +633,7 @@ Public Class abaArtikelAnalysenMerkmal
                 err = True
             End If
             Bfct.DisposeRecordset(rs)
+            rs = Nothing
 
             If err = False Then
                 If _merkmalId > 0 Then
@@ -664,6 +667,8 @@ Public Class abaArtikelAnalysenMerkmal
             Return err = False
         Catch
             Throw
+        Finally
+            If Not rs Is Nothing Then Bfct.DisposeRecordset(rs)
         End Try
     End Function
 
@@ -827,6 +832,7 @@ Public Class abaArtikelAnalysenMerkmal
             _toleranzAbsolutMaxText = String.Empty
             _toleranzAbsolutMaxDate = Nothing
             _mde = False
+            _vererbbar = False
             _mitBelegdruck = False
             _dirty = False
 
@@ -852,6 +858,7 @@ Public Class abaArtikelAnalysenMerkmal
                 End If
 
                 Me.AnzeigeIndex = .AnzeigeIndex
+                Me.Aktiv = .Aktiv
                 'Sollwerte
                 Me.SollwertNum = .SollwertNum
                 Me.SollwertText = .SollwertText
@@ -1056,6 +1063,7 @@ Public Class abaArtikelAnalysenMerkmal
                 rs.MoveNext()
             Loop
             Bfct.DisposeRecordset(rs)
+            rs = Nothing
 
             If bewIDs.Count > 0 Then
                 Dim ids As String = String.Empty
