@@ -291,7 +291,7 @@ Public Class abaArtikelAnalysenMerkmalBewertung
         ' unchanged.
         If artikelAnalysenMerkmal Is Nothing Then Throw New ArgumentNullException("ArtikelAnalysenMerkmal")
 
-        Call Initialize(man)
+        Initialize = Initialize(man)
 
         ' The passed characteristic is used in place of the one Initialize(man) created. Its
         ' keys are written to the fields directly, so the setters neither reload it nor set
@@ -364,7 +364,7 @@ Public Class abaArtikelAnalysenMerkmalBewertung
 
         Dim errWhereExpression As New System.Text.StringBuilder
         Dim statement As New System.Text.StringBuilder
-        Dim record As IGenericRecordset
+        Dim record As IGenericRecordset = Nothing
         Dim bNotFound As Boolean
         Dim originalID As Integer
 
@@ -465,6 +465,7 @@ Public Class abaArtikelAnalysenMerkmalBewertung
             End If
 
             DisposeRecordset(record)
+            record = Nothing
 
             If bNotFound Then
                 errors.AppendErrorWithSource(5201, String.Format(My.Resources.NLS_LoadFailed, "Analysen-Bewertung", ""), "abaArtikelAnalysenMerkmalBew::Load")
@@ -476,6 +477,7 @@ Public Class abaArtikelAnalysenMerkmalBewertung
             Load = (bNotFound = False) 'Artikelanalysenmerkmal wurde gefunden
 
         Catch ex As Exception
+            If record IsNot Nothing Then DisposeRecordset(record)
             Call ex.CatchException("", MsgBoxStyle.OkOnly)
             Load = False
         End Try
@@ -681,10 +683,9 @@ Public Class abaArtikelAnalysenMerkmalBewertung
     Private Function ValueToSql(ByVal wert As Object, ByVal sqlTyp As sqlServerTypes) As String
         Try
 
-            ' When the characteristic is text-typed, every non-Nothing value passed here is
-            ' converted to String and cut to Size characters, not only WertText but also the
-            ' operator and numbers. With Size 3, "abcdef" is written as "abc".
-            If Not wert Is Nothing AndAlso _abaArtikelAnalysenMerkmal.abaAnalysenMerkmal.Type = olUserType.olUserTypeText Then
+            ' When the characteristic is text-typed, the WertText value passed here is cut
+            ' to Size characters. With Size 3, "abcdef" is written as "abc".
+            If Not wert Is Nothing AndAlso wert Is _wertText AndAlso _abaArtikelAnalysenMerkmal.abaAnalysenMerkmal.Type = olUserType.olUserTypeText Then
                 wert = Left(CType(wert, String), _abaArtikelAnalysenMerkmal.abaAnalysenMerkmal.Size)
 
             End If
