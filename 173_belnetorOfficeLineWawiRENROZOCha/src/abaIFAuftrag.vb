@@ -159,6 +159,7 @@ Public Class abaIFAuftrag
                         _vkPos = New BelegPosition(_vkBeleg)
                         FillStueckliste(_mandant, arbeitsplatz, herstellungsdatum, mitUnterbaugruppen, chargenpflichtEK)
                     End If
+                    Init = True
                 End If
             End If
         Catch ex As Exception
@@ -190,7 +191,7 @@ Public Class abaIFAuftrag
             " AND KHKIFAuftraegeStuecklisten.BelId=" & _belID & _
             " AND KHKIFAuftraegeStuecklisten.Mandant=" & man.Id & _
             " AND ELBELORArtikelVarianten.Mandant=" & man.Id & _
-            " AND ELBELORArtikelVarianten.AuspraegungID=" & _hauptAuspraegungID & _
+            " AND KHKIFAuftraege.AuspraegungID=" & _hauptAuspraegungID & _
             " AND ELBELORArtikel.Mandant = " & man.Id
 
         sql = "SELECT KHKIFAuftraegeStuecklisten.Artikelnummer, KHKIFAuftraegeStuecklisten.AuspraegungID, KHKIFAuftraegeStuecklisten.MengeBasis, KHKIFAuftraegeStuecklisten.MengeBasisEinheit, KHKIFAuftraegeStuecklisten.MengeFaktor, KHKIFAuftraegeStuecklisten.BelID, ELBELORArtikelVarianten.Lagerbestand, ELBELORArtikelVarianten.Wiederbeschaffungszeit, ELBELORArtikel.Bezeichnung1,ELBELORArtikel.StuecklistenTyp ,ELBELORArtikel.Lagerfuehrung "
