@@ -183,6 +183,23 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-05: the mixed pallet keeps the production date it is given, and the picking booking carries the cost price
+    ' of the picked quantity (average purchase price 2.50 × 10).
+    <Fact>
+    Public Sub MixedPalletKeepsDateAndCostPrice()
+        Using man = OpenDb()
+            Execute(man, "UPDATE ELBELORArtikelVarianten SET MittlererEK = 2.5 WHERE Artikelnummer = 'PA-100'")
+            Dim palMan As New PalettenManager(man, New Paletten.BehaviorConfiguration(), True)
+            Dim kom = palMan.KommBelegManager
+            kom.SetDestinationPalette(CType(Nothing, Palette))
+            Assert.True(kom.InitMischpalette(#2026-12-01#, "", "", "", 0))
+            kom.AddPosition("PA-100", 0, 10D, "Stk", Renlarex.OfficeLine.Engine.ArtikelMengenart.ArtikelMengenartBasis, 10D, New ChargenCollection(), New SeriennummernEintragCollection(), 1001, 1002)
+            Assert.Equal(#2026-12-01#, kom.CurrentKomBeleg.ResultPalette.Herstellungsdatum)
+            Assert.True(palMan.ExecuteBeforeOL(), palMan.Errors.GetDescriptionSummary())
+            Assert.Equal(25D, CDec(Scalar(man, "SELECT Einstandspreis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'IU'")))
+        End Using
+    End Sub
+
     ' VPAL-05: without the transfer movement type IU the picking document books nothing and reports it.
     <Fact>
     Public Sub PickingWithoutMovementTypeIsRefused()
