@@ -136,6 +136,18 @@ Public Class PalettenJobTests2
         End Using
     End Sub
 
+    ' VPAL-08: the recipient placeholder of the file name takes the document's account D20000.
+    <Fact>
+    Public Sub DocumentPalletsExportedUnderRecipientAccount()
+        Using man = Open()
+            Dim dir = TempDir()
+            Dim ok As Boolean
+            WithSmtpSink(Sub() ok = ExportHelper.ExportBelegPaletten2(man, 2001, Erfassungsart.Verkauf, 0, Path.Combine(dir, "pal_$A0Empfaenger$.txt")))
+            Assert.True(ok)
+            Assert.True(File.Exists(Path.Combine(dir, "pal_D20000.txt")))
+        End Using
+    End Sub
+
     ' VPAL-08: the closed transport unit PB-TE-2001 goes to the file named at its target storage as fixed-width lines
     ' and is mailed to the storage's address; the unit gets its export date.
     <Fact>
