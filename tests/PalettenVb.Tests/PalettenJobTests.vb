@@ -135,6 +135,17 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-03: with the inventory method "table based with pallet details" (3) the count list is taken over as well.
+    <Fact>
+    Public Sub InventoryWithPalletDetailsTakesCountOver()
+        Using man = OpenDb()
+            Execute(man, "UPDATE KHKIVBelege SET USER_MDEInventurmethode = 3 WHERE ZaehllisteID = 1001")
+            Dim inv As New PalettenManagerInventur(man, 1001, TrackingEventType.Inventur, "Z-PA-1001", 1001, "", True)
+            Assert.True(inv.Execute(), inv.Errors.GetDescriptionSummary())
+            Assert.Equal(30D, Menge(man, 1001))
+        End Using
+    End Sub
+
     ' VPAL-04: a whole pallet moved with a transfer movement type books its stock to the new place.
     <Fact>
     Public Sub StockMoveBooksPalletStock()
@@ -145,6 +156,23 @@ Public Class PalettenJobTests
             Assert.Equal(1002L, CLng(Scalar(man, "SELECT LagerplatzID FROM abaPaletten WHERE Versandeinheit = 1001")))
             Assert.Equal(40D, CDec(Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'PAU' AND HerkunftsLPKennung = 1001 AND ZielLPKennung = 1002")))
             Assert.Equal(40D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 1002 AND Artikelnummer = 'PA-100'")))
+        End Using
+    End Sub
+
+    ' VPAL-04: saving pallet 1001 of company 1 leaves the batch, serial number and package rows of company 2 under the
+    ' same shipping unit, year and position as they are.
+    <Fact>
+    Public Sub StockMoveKeepsOtherCompanysPalletRows()
+        Using man = OpenDb()
+            Execute(man, "INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Charge, Menge) VALUES (2, 1001, 2026, 1, 'M2-CH', 5)")
+            Execute(man, "INSERT INTO abaPalettenPosSerienNr (Mandant, Versandeinheit, Belegjahr, Seriennummer, StID, Menge) VALUES (2, 1001, 2026, 'M2-SN', 1, 1)")
+            Execute(man, "INSERT INTO abaPalettenPosCollis (Mandant, Versandeinheit, Belegjahr, StID, ColliID, Menge) VALUES (2, 1001, 2026, 1, 1, 5)")
+            Dim lager As New PalettenManagerLager(man, Nothing, TrackingEventType.Lagerbuchung, "", 0, "", True)
+            lager.AddPalette(lager.GetPalette("1001", 2026S), "PAU", 1002)
+            Assert.True(lager.Execute(), lager.Errors.GetDescriptionSummary())
+            Assert.Equal(5D, CDec(Scalar(man, "SELECT Menge FROM abaPalettenPosChargen WHERE Mandant = 2 AND Charge = 'M2-CH'")))
+            Assert.NotNull(Scalar(man, "SELECT 1 FROM abaPalettenPosSerienNr WHERE Mandant = 2 AND Seriennummer = 'M2-SN'"))
+            Assert.NotNull(Scalar(man, "SELECT 1 FROM abaPalettenPosCollis WHERE Mandant = 2 AND ColliID = 1"))
         End Using
     End Sub
 
