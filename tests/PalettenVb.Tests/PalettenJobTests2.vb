@@ -233,6 +233,24 @@ Public Class PalettenJobTests2
         End Using
     End Sub
 
+    ' VPAL-10: two pallets completed on one order object (60 and 30 pieces): the internal order drops by both to 30, its
+    ' component to 30 * 1.2 = 36, and the pallet order's actual quantity rises by both to 90.
+    <Fact>
+    Public Sub TwoFinishedGoodsPalletsLowerTheOrderByBoth()
+        Using man = Open()
+            Dim ifa As New abaIFA()
+            ifa.Initialize(man, Nothing, True)
+            Assert.True(ifa.Init(2501, False, False), ifa.Errors.GetDescriptionSummary())
+            For Each ve In {"340123450000002032", "340123450000002049"}
+                Dim pal = PalettenDataProvider.GetPalette(man, New PalettenCollection(man, Nothing, Nothing), ve, 2026S)
+                Assert.True(ifa.Fertigmeldung(pal), ifa.Errors.GetDescriptionSummary())
+            Next
+            Assert.Equal(30D, CDec(Scalar(man, "SELECT MengeBasis FROM KHKIFAuftraege WHERE BelID = 2601")))
+            Assert.Equal(36D, CDec(Scalar(man, "SELECT MengeBasis FROM KHKIFAuftraegeStuecklisten WHERE BelID = 2601")))
+            Assert.Equal(90D, CDec(Scalar(man, "SELECT Istmenge FROM abaPalettenFertigungsAuftraege WHERE BelID = 2501")))
+        End Using
+    End Sub
+
     ' VPAL-10: a pallet order without an internal production order cannot be initialised.
     <Fact>
     Public Sub UnknownPalletOrderIsRefused()
