@@ -33,7 +33,7 @@ namespace belnetor.Sage100.Wawi.Pps.Data
 			string sql = "SELECT BelID, Artikelnummer, AuspraegungID, MengeBasis, Liefertermin FROM KHKIFAuftraege WITH (ReadUnCommitted) \r\n WHERE Mandant = @Mandant";
 			// An internal order counts as taken over once any production order memo contains its
 			// marker text with its BelID, so editing that memo text changes the result.
-			sql += " AND NOT EXISTS (SELECT 1 FROM ELBELORPpsFaBelege WITH (ReadUnCommitted)\r\n                       WHERE ELBELORPpsFaBelege.Mandant = KHKIFAuftraege.Mandant\r\n                       AND CONVERT(varchar(4096), ELBELORPpsFaBelege.Memo) LIKE '%Interner FA #' + CONVERT(varchar(100), KHKIFAuftraege.BelID) + '%')";
+			sql += " AND NOT EXISTS (SELECT 1 FROM ELBELORPpsFaBelege WITH (ReadUnCommitted)\r\n                       WHERE ELBELORPpsFaBelege.Mandant = KHKIFAuftraege.Mandant\r\n                       AND CONVERT(varchar(4096), ELBELORPpsFaBelege.Memo) + ' ' LIKE '%Interner FA #' + CONVERT(varchar(100), KHKIFAuftraege.BelID) + '[^0-9]%')";
 			if (nurArtikelMitRessListe)
 			{
 				sql += " AND EXISTS (SELECT 1 FROM ELBELORPpsRessourcenkopf WITH (ReadUnCommitted)\r\n                   WHERE ELBELORPpsRessourcenkopf.Mandant = KHKIFAuftraege.Mandant\r\n                   AND ELBELORPpsRessourcenkopf.Artikelnummer = KHKIFAuftraege.Artikelnummer\r\n                   AND ELBELORPpsRessourcenkopf.AuspraegungID = KHKIFAuftraege.AuspraegungID)";
