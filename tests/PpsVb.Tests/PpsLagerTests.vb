@@ -66,6 +66,38 @@ Public Class PpsLagerTests
         End Using
     End Sub
 
+    ' The same manager run again for a second count (90 -> 85): it books only its own 5, not the first run's 10 once more.
+    <Fact>
+    Public Sub SecondRunBooksOnlyItsOwnDifference()
+        Using man = Open(_file)
+            Dim manager = Aktualisieren(man, 90)
+            Dim artRm As New ArtikelRueckmeldung(man, "M-200", 0, 1)
+            artRm.InitializeLagerplatzDetails(1)
+            artRm.SetBestandAlt(90, 90)
+            artRm.BestandNeu = 85
+            Dim rueckmeldungen As New ArtikelRueckmeldungCol()
+            rueckmeldungen.Add(artRm)
+            manager.Execute(rueckmeldungen)
+            Assert.Equal(0, manager.Errors.Count)
+            Assert.Equal(85D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE Mandant = 1 AND BestandsID = 1001")))
+        End Using
+    End Sub
+
+    ' The feedbacks of M-200 offered for a counted difference: a return (type 7, 4) is offset against the earlier
+    ' withdrawal (type 2, 10), leaving 6 withdrawn; the return itself is used up.
+    <Fact>
+    Public Sub ReturnIsOffsetAgainstEarlierWithdrawal()
+        Dim list As New ArtikelRMList()
+        For Each rm In {New ArtikelRM(0, 0, 1) With {.RueckmeldungTyp = 2, .DatumZeitStart = #12/1/2026#},
+                        New ArtikelRM(0, 0, 1) With {.RueckmeldungTyp = 7, .DatumZeitStart = #12/2/2026#}}
+            rm.SetMenge(If(rm.RueckmeldungTyp = 2, 10D, 4D))
+            list.Add(rm)
+        Next
+        Dim rest = Assert.Single(list.ToArtikelRMListSubstructedVS())
+        Assert.Equal(2, rest.RueckmeldungTyp)
+        Assert.Equal(6D, rest.LagerPosition.Menge)
+    End Sub
+
     ' The snapshot (ID 1), then the count of M-200 on HL-01 (100 before) booked as stock bookings (Abbuchungsart 1).
     Private Shared Function Aktualisieren(man As Mandant, bestandNeu As Decimal, Optional nachSnapshot As Action = Nothing) As LagerAktualisierenManager
         BasicFunctions.SaveLagerbestaendeHistorisch(man)
