@@ -33,6 +33,22 @@ Public Class GrobplanTests
         End Using
     End Sub
 
+    ' VPPS-07: planned in the stock unit (250207827 = 3) of an article with 5 base units to a carton, the plan shows the
+    ' orders' stock quantities as they are: 15 cartons.
+    <Fact>
+    Public Sub PlanInStockUnitShowsOrderQuantities()
+        Using man = Open(_file)
+            Execute(man, "UPDATE ELBELORArtikel SET Lagermengeneinheit = 'Kar', UmrechnungsFaktorLME = 5 WHERE Mandant = 1 AND Artikelnummer = 'P-100'")
+            Execute(man, "INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Wert, PartnerId) VALUES (250207827, 0, 1, '3', '*')")
+            Dim manager As New GrobplanManager(man, 202651)
+            manager.InitializeGrobplanCollection()
+            Assert.Equal(0, manager.Errors.Count)
+            Dim ap = Assert.Single(manager.GrobplanApCollection.Cast(Of Entity.Grobplan.GrobplanAp)())
+            Dim artikel = Assert.Single(ap.GrobplanApArtikelCollection.Cast(Of Entity.Grobplan.GrobplanApArtikel)())
+            Assert.Equal(15D, artikel.Fertigungsmenge)
+        End Using
+    End Sub
+
     ' VPPS-07: the base production saved after the plan's run finds the week's row the plan stored (the interval bound as an OLE
     ' date number) and updates it.
     <Fact>
