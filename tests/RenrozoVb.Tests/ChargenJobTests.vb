@@ -285,4 +285,21 @@ Public Class AnalyseTests
         End Using
     End Sub
 
+    ' VRNZ-24: an analysis saved with a text only (no numeric or date actual value) has no tolerance verdict: the
+    ' tolerance function gives NULL, so the analysis is neither in nor out of tolerance.
+    <Fact>
+    Public Sub AnalysisWithoutNumericValueHasNoToleranceVerdict()
+        Using man = Open()
+            Dim errors As New ApplicationStateInfo
+            Dim a As New dalnoViaAnalyse
+            a.Initialize(man, 1)
+            a.Artikelnummer = "CH-ART"
+            a.AuspraegungID = 0
+            a.Charge = "B1"
+            a.IstwertText = "n. b."
+            Assert.True(a.Save(errors))
+            Assert.Null(a.IstAusserToleranz)
+        End Using
+    End Sub
+
 End Class
