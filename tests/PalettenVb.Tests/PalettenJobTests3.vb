@@ -63,6 +63,20 @@ Public Class PalettenJobTests3
         End Using
     End Sub
 
+    ' VPAL-15: a given shipping unit whose pallet number (40000) lies above the 16-bit range becomes a pallet of that
+    ' number.
+    <Fact>
+    Public Sub GivenShippingUnitAbove16BitIsCreated()
+        Using man = Open(_file)
+            Dim j = Job(man)
+            Assert.True(j.Read(3002))
+            Assert.True(j.Freigeben(False, True), j.Errors.GetDescriptionSummary())
+            Dim nve As String = "340123450000400005"
+            Assert.True(j.CreatePalette(False, False, nve), j.Errors.GetDescriptionSummary())
+            Assert.Equal(40000L, CLng(Scalar(man, "SELECT PalID FROM abaPaletten WHERE Versandeinheit = '340123450000400005'")))
+        End Using
+    End Sub
+
     ' VPAL-15: a job that is not released makes no pallet.
     <Fact>
     Public Sub JobNotReleasedMakesNoPallet()
@@ -86,6 +100,20 @@ Public Class PalettenJobTests3
             Assert.Equal(3002L, CLng(Scalar(man, "SELECT PalettenEtikettenJob FROM abaPaletten WHERE Versandeinheit = 31011")))
             Assert.Equal("-1|0", CStr(Scalar(man, "SELECT IstImportiert || '|' || IstFehler FROM abaPalEtiApplikatorPaletten WHERE Versandeinheit = 3101")))
             Assert.Contains("Lizenz", CStr(Scalar(man, "SELECT Meldungen FROM abaPalEtiApplikatorPaletten WHERE Versandeinheit = 3102 AND IstFehler = -1")))
+        End Using
+    End Sub
+
+    ' VPAL-16: with no open job on machine 07 each row gets a temporary print job; the one of the failed row (batch
+    ' C-3102) is ended too, so no temporary job stays open.
+    <Fact>
+    Public Sub ApplicatorImportEndsTemporaryJobOfFailedRow()
+        Using man = Open(_file)
+            Execute(man, "UPDATE abaPalettenEtikettenJobs SET IstBeendet = -1 WHERE PalettenJob = 3002")
+            Dim appl As New ApplicatorJob()
+            appl.Import(man)
+            Assert.Equal(-1L, CLng(Scalar(man, "SELECT IstFehler FROM abaPalEtiApplikatorPaletten WHERE Versandeinheit = 3102")))
+            Assert.Equal(2L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaPalettenEtikettenJobs WHERE IstTemporaer <> 0")))
+            Assert.Equal(0L, CLng(Scalar(man, "SELECT COUNT(*) FROM abaPalettenEtikettenJobs WHERE IstTemporaer <> 0 AND IstBeendet = 0")))
         End Using
     End Sub
 
