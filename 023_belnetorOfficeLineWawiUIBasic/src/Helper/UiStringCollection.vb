@@ -20,12 +20,15 @@ Namespace Helper
 
 #Region "GetKeyForItem"
         ''' <summary>
-        ''' The counter only grows, so keys freed by removal are not reused. A caller-set key equal
-        ''' to a generated one makes the add throw ArgumentException.
+        ''' The counter only grows, so keys freed by removal are not reused. A generated key skips any
+        ''' key already in the collection; an item later added with its own key equal to a generated
+        ''' one still makes the add throw ArgumentException.
         ''' </summary>
         Protected Overrides Function GetKeyForItem(ByVal item As UiStringCollectionItem) As String
             If String.IsNullOrEmpty(item.CollectionKey) Then
-                _lastIndex += 1
+                Do
+                    _lastIndex += 1
+                Loop While Contains(_lastIndex.ToString())
                 item.CollectionKey = _lastIndex.ToString()
             End If
             Return item.CollectionKey
