@@ -29,4 +29,25 @@ Public Class PostImporterTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub MdeBuild_ReportsAStagedValueThatDoesNotFitItsDocumentField()
+        Dim man = Open()
+        ' the delivery-note number "LS-88" goes to the integer document number
+        Scalar(man, "UPDATE abaUIBelegeMapping SET ZielFeld = 'Belegnummer' WHERE Mandant = 1 AND ImportSpalte = 'Referenznummer'")
+        Dim handler As New GarritixHandler()
+        GarritixDefinitionManager.Register(handler)
+        Try
+            Dim mdeBeleg As New MdeBeleg()
+            Assert.True(mdeBeleg.Initialize(man, 2026S))
+            Assert.True(mdeBeleg.Load("UISRV", 0, 2612180900L, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0), mdeBeleg.Errors.GetDescriptionSummary())
+            Dim errors As New ApplicationStateInfo()
+            Dim engine = DirectCast(MdeBuildEngineFactory.CreateBuildEngine(man, 2026S, mdeBeleg, errors, False), MdeBuildAbfBelege)
+            engine.Execute()
+
+            Assert.Contains("Importspalte Referenznummer", engine.Errors.GetDescriptionSummary())
+        Finally
+            GarritixDefinitionManager.Clear()
+        End Try
+    End Sub
+
 End Class
