@@ -58,6 +58,23 @@ Public Class RenrozoBaseJobTests
         End Using
     End Sub
 
+    ' A new shift is stored with its editor and start, so the shift of a later production time is the new one.
+    <Fact>
+    Public Sub NewShiftKeepsEditorAndStart()
+        Using man = Open()
+            Dim s As New Schicht
+            s.bInit(man, 99)
+            s.Schichtart = 1
+            s.Schichtnummer = 3
+            s.Schichtbeginn = New DateTime(2026, 12, 19, 6, 0, 0)
+            Assert.True(s.Save())
+            Assert.Equal(s.SchichtID, Schicht.GetSchichtId(man, New DateTime(2026, 12, 19, 7, 0, 0)))
+            Dim neu As New Schicht
+            Assert.True(neu.bInit(man, s.SchichtID))
+            Assert.Equal(man.Benutzer.Name, neu.Bearbeiter)
+        End Using
+    End Sub
+
     ' VRNZ-09: the label reports of the configured AppDesigner packages (language-neutral only, by name, quoted), and the
     ' designations put in for the placeholders (company property, else the built-in default).
     <Fact>
@@ -70,6 +87,16 @@ Public Class RenrozoBaseJobTests
             Const text As String = "$PaletteLang$ $PalettenLang$ $GesperrtLang$ $FreigegebenKurz$ $Mischpalette$"
             Assert.Equal("Palette Versandeinheiten Gesperrt (Labor) frei Mischpalette", RVBStringsMatchReplacer.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, text))
             Assert.Equal("Palette Versandeinheiten Gesperrt (Labor) frei Mischpalette", BasicFunctions.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, text))
+        End Using
+    End Sub
+
+    ' Each company gets its own designations, also after another company had placeholders replaced in the process.
+    <Fact>
+    Public Sub PlaceholdersPerCompany()
+        Using man = Open(), other = Open()
+            Scalar(other, "UPDATE ELBELORMandanten SET Wert = 'Gebinde' WHERE Eigenschaft = 250203712")
+            Assert.Equal("Palette", RVBStringsMatchReplacer.ReplaceBezRueckverfolgbarkeitPlatzhalter(man, "$PaletteLang$"))
+            Assert.Equal("Gebinde", RVBStringsMatchReplacer.ReplaceBezRueckverfolgbarkeitPlatzhalter(other, "$PaletteLang$"))
         End Using
     End Sub
 
