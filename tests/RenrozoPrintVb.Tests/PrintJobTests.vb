@@ -162,6 +162,22 @@ Public Class PrintJobTests
         Assert.Equal(0L, CLng(Scalar(_print, "SELECT COUNT(*) FROM abaTblPrintPositionPaletten")))
     End Sub
 
+    ' A missing print table that is created afterwards lets the next check of the same add-in pass.
+    <Fact>
+    Public Sub MissingPrintTable_CreatedLater_Passes()
+        Dim ddl = CStr(Scalar(_print, "SELECT sql FROM sqlite_master WHERE name = 'abaTblPrintLadungstraeger'"))
+        Execute(_print, "DROP TABLE abaTblPrintLadungstraeger")
+        Using man = Open(_file)
+            Using db As New DAO.Database(_print)
+                Dim paletten As New PalettenPrintAddIn(man, db)
+                Assert.False(paletten.ValidateTables())
+                Execute(_print, ddl)
+                Assert.True(paletten.ValidateTables())
+                Assert.Equal("", paletten.MissingPrintTables)
+            End Using
+        End Using
+    End Sub
+
     ' Print mode of the add-ins (property 40029): "sales documents" (2) prints a sales document, "purchase documents" (1) not.
     <Fact>
     Public Sub PrintByPrintAddIn_FollowsPrintMode()
