@@ -24,6 +24,18 @@ Public Class SharedJobTests
         End Using
     End Sub
 
+    ' A protocol continued under its id numbers its entries after the ones already stored.
+    <Fact>
+    Public Sub Protokoll_ContinuedUnderItsId()
+        Using man = TestDatabase.Open()
+            Dim erst As New Protokoll(man, True)
+            erst.AddInfo("Lager", "K1", "gestartet")
+            Dim weiter As New Protokoll(man, True, erst.ProtokollId)
+            weiter.AddInfo("Lager", "K2", "fortgesetzt")
+            Assert.Equal(2L, Convert.ToInt64(Scalar(man, "SELECT [Index] FROM abaProtokoll WHERE [Key] = 'K2'")))
+        End Using
+    End Sub
+
     ' VBB-09: an own setting of an area wins over the one for all areas ('*'); an unknown area gets '*'; an update is
     ' written to abaEigenschaften.
     <Fact>
@@ -38,6 +50,16 @@ Public Class SharedJobTests
             pm.UpdateProperty(item)
             Assert.Equal("halle 2", Scalar(man, "SELECT Wert FROM abaEigenschaften WHERE Eigenschaft = 500 AND Bereich = 'LAGER'"))
             Assert.Equal("alle", Scalar(man, "SELECT Wert FROM abaEigenschaften WHERE Eigenschaft = 500 AND Bereich = '*'"))
+        End Using
+    End Sub
+
+    ' Each company reads its own settings, also after another company used the property manager in the process.
+    <Fact>
+    Public Sub PropertyManager_PerCompany()
+        Using man = TestDatabase.Open(), other = TestDatabase.Open()
+            Scalar(other, "UPDATE abaEigenschaften SET Wert = 'zweite' WHERE Eigenschaft = 500 AND Bereich = 'LAGER'")
+            Assert.Equal("lager", PropertyManager.Instance(man)(PropertyTypeEnum.Allgemein, 500, "LAGER").Wert)
+            Assert.Equal("zweite", PropertyManager.Instance(other)(PropertyTypeEnum.Allgemein, 500, "LAGER").Wert)
         End Using
     End Sub
 
