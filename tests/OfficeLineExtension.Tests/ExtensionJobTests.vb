@@ -107,6 +107,20 @@ Public Class ExtensionJobTests
         End Using
     End Sub
 
+    ' VEXT-03 (purchase): the empty goods receipt 10 of purchase order 9 gets the order's position with its remaining
+    ' quantity (48 - 20 delivered = 28); the order is looked for in the purchase documents.
+    <Fact>
+    Public Sub WareneingangTransformieren_RemainingQuantitiesFromPurchaseOrder()
+        Dim file = NewFile()
+        RenlarexHost.HostSession.Seed(file, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "vext03ek-seed.sql")})
+        Using man = Open(file)
+            Dim b As New Beleg(man, Erfassungsart.Einkauf)
+            Assert.True(b.Load(10))
+            BasicFunctions.SetRestMengeInPositionen(man, b)
+            Assert.Equal({28D}, b.Positionen.Select(Function(p) CDec(p.MengeBasis)).ToArray())
+        End Using
+    End Sub
+
     ' VEXT-06: packaging quantities of A-100 (12 per carton): 36 pieces are 3 cartons; 2 cartons set back give 24 pieces.
     <Fact>
     Public Sub RecalcMenge_BetweenPiecesAndCartons()
@@ -123,7 +137,8 @@ Public Class ExtensionJobTests
     End Sub
 
     ' VEXT-01 (stock bookings): a booking without movement type passes unchecked; one dated in the locked period
-    ' 12/2026 is stopped with the period error; one in the open period 11/2026 goes through.
+    ' 12/2026 is stopped with the period error; one in the open period 11/2026 goes through; a locked one whose movement
+    ' type is set only on its movement-type object is stopped too.
     <Fact>
     Public Sub WawiLagerbuchung_LockedPeriodStopsBooking()
         Using man = Open()
@@ -134,6 +149,10 @@ Public Class ExtensionJobTests
             Dim ex = Assert.ThrowsAny(Of Exception)(Function() handler.Entry(ctx("WE", New Date(2026, 12, 10))))
             Assert.Contains("Die Periode 2026012 ist für Lagerbuchungen gesperrt.", ex.ToString())
             Assert.True(handler.Entry(ctx("WE", New Date(2026, 11, 10))))
+            Dim nurArt = New LagerplatzBuchung(man, New Date(2026, 12, 10), 2026) With {.Bewegungsdatum = New Date(2026, 12, 10), .Artikelnummer = "A-100", .Lagerbewegungsart = New Lagerbewegungsart(man, New Date(2026, 12, 10))}
+            nurArt.Lagerbewegungsart.Bewegungsart = "WE"
+            ex = Assert.ThrowsAny(Of Exception)(Function() handler.Entry(New GarritixContextLagerbuchung(man, GarritixDefinitionManager.GarritixListId.WawiLagerbuchung, nurArt)))
+            Assert.Contains("Die Periode 2026012 ist für Lagerbuchungen gesperrt.", ex.ToString())
         End Using
     End Sub
 
