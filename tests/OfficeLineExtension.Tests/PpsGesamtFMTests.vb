@@ -56,7 +56,7 @@ Public Class PpsGesamtFMTests
     End Sub
 
     ' VPPS-09 (retrograde rule): exchange material always; by article the article's USER_RetrogradBuchen decides; a site that
-    ' always books retrogradely books everything; an order without site books by article.
+    ' always books retrogradely books everything, also when the order's site says so; an order without site books by article.
     <Fact>
     Public Sub BookMaPosition_ByModeAndArticle()
         Using man = Open(NewPpsFile())
@@ -69,6 +69,12 @@ Public Class PpsGesamtFMTests
             Assert.True(config.BookMaPosition(fa, pos("MONT", "IT")))
             config.RetrogradBuchenModus = RetrogradBuchenModus.StandortImmerRetrogradBuchen
             Assert.True(config.BookMaPosition(fa, pos("MONT", "")))
+            Using cmd = man.MainDevice.RealConnection.CreateCommand()
+                cmd.CommandText = "INSERT INTO abaStandorte (Mandant, Standort, ModusRetrogradBuchen) VALUES (1, 'S1', 1)"
+                cmd.ExecuteNonQuery()
+            End Using
+            fa.UserDefinedFields("USER_Standort").Value = "S1"
+            Assert.True(New RetrogradConfigGesamtRM(man, fa).BookMaPosition(fa, pos("MONT", "")))
         End Using
     End Sub
 
