@@ -87,6 +87,9 @@ namespace DAO
             _changed.Clear();
         }
 
+        /// <summary>DAO needs Edit before the fields of a read record change; here the record is already editable.</summary>
+        public void Edit() { }
+
         public void Update(int UpdateType = 1, bool Force = false)
         {
             if (_changed.Count == 0) return;
