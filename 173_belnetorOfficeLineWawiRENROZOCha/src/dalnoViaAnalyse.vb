@@ -1261,7 +1261,7 @@ ExitFunction:
 
       End If
 
-      sqlBuilder.AppendFormat(" AND abaArtikelAnalysenMerkmale.MerkmalID = {0}", _merkmalID)
+      sqlBuilder.AppendFormat(" AND abaArtikelAnalysenMerkmale.MerkmalID = {0}", merkmalID)
 
       rs = _man.MainDevice.GenericConnection.OpenRecordset(sqlBuilder.ToString)
 
@@ -1270,10 +1270,10 @@ ExitFunction:
       If (Not (rs.BOF And rs.EOF)) Then
         Dim typ As obvetorEnum.olUserType = CType(rs.GetInt16("MerkmalTyp"), obvetorEnum.olUserType)
 
-        ' Only the fields of the current characteristic's type are refreshed, and the other two
+        ' Only the fields of the requested characteristic's type are refreshed, and the other two
         ' groups keep their values. An empty text column becomes String.Empty here, whereas Load
         ' stores Nothing.
-        Select Case _abaAnalysenMerkmal.Type
+        Select Case typ
           Case obvetorEnum.olUserType.olDateTime
             ' Sollwert
             If rs.IsDBNull("SollwertDate") Then
