@@ -120,6 +120,7 @@ Public Class WaageTerminal
             MsgBox("Bitte Decimal Eingeben", MsgBoxStyle.Critical, "Invalid Input")
         End While
 
+        If _waage Is Nothing Then Return
         reply = _waage.Tara(taraGewicht)
 
     End Sub
@@ -150,6 +151,7 @@ Public Class WaageTerminal
         Dim referenzgewichtId As String
 
         referenzgewichtId = FormsHandler.MemoDialog("ReferenzgewichtId", "ReferenzgewichtId", "")
+        If _waage Is Nothing Then Return
         _waageReply = _waage.Zaehlen(referenzgewichtId, False, "", "", 0L, 0)
 
     End Sub
@@ -157,12 +159,14 @@ Public Class WaageTerminal
     Private Sub btnWiegen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWiegen.Click
         ' The scale's Memo and Etikett settings decide the memo dialog and the protocol. The form
         ' closes so the caller can read WaageReply.
+        If _waage Is Nothing Then Return
         _waageReply = Wiegen(_waage.Memo, _waage.Etikett, _protokollId)
 
         Me.Close()
     End Sub
 
     Private Sub btnZuwiegen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnZuwiegen.Click
+        If _waage Is Nothing Then Return
         _waageReply = Zuwiegen(_waage.Memo, _waage.Etikett, _protokollId)
         Me.Close()
     End Sub
@@ -310,6 +314,7 @@ Public Class WaageTerminal
 
     Private Sub btnTarieren_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnTarieren.Click
         ' No tare is set when the reply carries no weight reading.
+        If _waage Is Nothing Then Return
         Dim reply As WaageReply = _waage.WiegenInBewegung()
         If reply.GewichtLesenReply IsNot Nothing Then
             _waage.Tara(reply.GewichtLesenReply.Bruttogewicht)
