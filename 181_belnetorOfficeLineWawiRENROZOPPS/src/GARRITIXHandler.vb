@@ -703,7 +703,7 @@ Public Class GARRITIXHandler
                         posGefunden = True
                     End If
                 Next
-                If Not posGefunden Then lp.PlatzHandle = rm.Lagerplaetze(0).PlatzHandle ' Strategie: den ersten Platz verwenden
+                If Not posGefunden AndAlso rm.Lagerplaetze.Count > 0 Then lp.PlatzHandle = rm.Lagerplaetze(0).PlatzHandle ' Strategie: den ersten Platz verwenden
                 palettenManager.AddPalette(pos, lp, Nothing, Nothing, rm)
             Next
         Next
@@ -825,7 +825,7 @@ Public Class GARRITIXHandler
                     'Chargenpflichtiger Artikel und aktive Charge gefunden, wird direkt gebucht!
                     Dim ce As New LagerEngine.ChargenEintrag
                     ce.Charge = charge
-                    ce.Menge = rueckmeldung.Menge    'no GetLagermenge(), because LagerPosition.Menge holds the Unit-Quantity 
+                    ce.Menge = lp.Menge    'no GetLagermenge(), because LagerPosition.Menge holds the Unit-Quantity 
                     lp.ChargenCollection.Add(ce)
                     ce = Nothing
                 End If
@@ -915,20 +915,19 @@ Public Class GARRITIXHandler
             sql.Append(" ( ")
             sql.Append(" SELECT ")
             sql.Append(" Case rm.Typ ")
-            sql.Append(" when 2 then ppc.Menge ")
-            sql.Append(" when 7 then (-1) * ppc.Menge ")
+            sql.Append(" when 2 then pp.MengeBasis ")
+            sql.Append(" when 7 then (-1) * pp.MengeBasis ")
             sql.Append(" end  MengeBasis ")
             sql.Append(" FROM abaPpsPalettenPos pp ")
             sql.Append(" INNER JOIN ELBELORPpsRueckmeldungen rm ")
             sql.Append(" ON rm.Mandant = pp.Mandant ")
             sql.Append(" AND rm.RueckmeldungID = pp.RueckmeldungID ")
             sql.Append(" AND rm.Artikelnummer = pp.Artikelnummer ")
-            sql.Append(" AND rm.AuspreagungId = pp.AuspraegungId ")
+            sql.Append(" AND rm.AuspraegungId = pp.AuspraegungId ")
             sql.AppendFormat(" WHERE rm.Mandant = {0} AND rm.BelId = {1} ", man.Id, rm.BelegHandle)
             sql.AppendFormat(" AND pp.Artikelnummer = {0} AND pp.AuspraegungId = {1} ", SqlStrings.ToSqlString(artikelHelper.Artikelnummer), artikelHelper.AuspraegungId)
             sql.AppendFormat(" AND pp.Versandeinheit = {0} AND pp.BelegJahr = {1} ", SqlStrings.ToSqlString(versandinheit), belegJahr)
             sql.Append(" ) v1 ")
-            sql.Append(" GROUP BY Charge ")
 
             Using rdr As IGenericReader = man.MainDevice.GenericConnection.ExecuteReader(sql.ToString)
 
@@ -972,8 +971,8 @@ Public Class GARRITIXHandler
         Dim cmd As IGenericCommand = man.MainDevice.GenericConnection.CreateSqlStringCommand(sql.ToString, True)
         'Wert-Zuweisung der Variablen
         cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
-        cmd.AppendInParameter("Istmenge", GetType(Decimal), rm.Menge)
-        cmd.AppendInParameter("IstmengeBasis", GetType(Decimal), ahol.GetMengeBasis(rm.Menge))
+        cmd.AppendInParameter("Istmenge", GetType(Decimal), ahol.GetMenge(palPos.MengeBasis, Renlarex.OfficeLine.Engine.ArtikelMengenart.LagerMengeneinheit))
+        cmd.AppendInParameter("IstmengeBasis", GetType(Decimal), palPos.MengeBasis)
         cmd.AppendInParameter("PalettenJob", GetType(Integer), jobId)
 
         Try
