@@ -79,6 +79,8 @@ Public Class PalettenRMHandler
             ' pallets of 20 and 15 gives 20, then 10, and the loop stops.
             Dim abzuziehendeMenge As Decimal = pal.MengeBasis
             If mengeBasis < abzuziehendeMenge Then abzuziehendeMenge = mengeBasis
+            If Not String.IsNullOrEmpty(pal.Charge) AndAlso pal.ChargeMenge < abzuziehendeMenge Then abzuziehendeMenge = pal.ChargeMenge
+            If abzuziehendeMenge <= 0 Then Continue For
 
 
             Dim palPos As PalettePosition = palManager.GetPalettePos(pal.Versandeinheit, CShort(pal.Belegjahr), pal.StId)
