@@ -571,7 +571,7 @@ Public Class ChargenFunctions
         Renlarex.Core.Tools.COMInteropHelper.HandleString(artikel)
         Renlarex.Core.Tools.COMInteropHelper.HandleString(maschinennummer)
         Renlarex.Core.Tools.COMInteropHelper.HandleString(langtext)
-        belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions.Chargenwechsel(CType(man, Renlarex.OfficeLine.Interop90.Mandant).GetRealObject, artikel, lAuspraegungID, maschinennummer, faid, langtext, CType(errors, Renlarex.OfficeLine.Interop90.ErrorCollection).GetRealObject)
+        belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions.Chargenwechsel(CType(man, Renlarex.OfficeLine.Interop90.Mandant).GetRealObject, artikel, lAuspraegungID, maschinennummer, faid, langtext, DirectCast(If(errors IsNot Nothing, CType(errors, Renlarex.OfficeLine.Interop90.ErrorCollection).GetRealObject, New Renlarex.OfficeLine.Shared.ApplicationStateInfo), Renlarex.OfficeLine.Shared.ApplicationStateInfo))
 
     End Sub
 
@@ -748,7 +748,7 @@ Public Class ChargenFunctions
 
         Renlarex.Core.Tools.COMInteropHelper.HandleString(sArtikel)
         Renlarex.Core.Tools.COMInteropHelper.HandleString(sCharge)
-        belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions.ChargeCountPaletten(CType(oMan, Renlarex.OfficeLine.Interop90.Mandant).GetRealObject, sArtikel, lAuspraegungID, sCharge, bFreigabeStatusPruefen, lFreigabeStatus)
+        Return belnetor.OfficeLine.Wawi.RENROZO.Chargen.ChargenFunctions.ChargeCountPaletten(CType(oMan, Renlarex.OfficeLine.Interop90.Mandant).GetRealObject, sArtikel, lAuspraegungID, sCharge, bFreigabeStatusPruefen, lFreigabeStatus)
     End Function
 
     ''' <summary>
