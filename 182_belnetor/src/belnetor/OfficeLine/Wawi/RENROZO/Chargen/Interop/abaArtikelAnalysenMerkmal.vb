@@ -248,9 +248,9 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                 End If
             End Get
             Set(value As draroRel.abaNullableCur)
-                ' Any exception during the cast or assignment is caught and not rethrown. The COM
-                ' caller sees no error, and the property keeps its previous value. This applies
-                ' equally to every nullable setter in this class.
+                ' Any exception during the cast or assignment is passed on to the COM caller, and
+                ' the property keeps its previous value. This applies equally to every nullable
+                ' setter in this class.
                 Try
                     Dim tmp = DirectCast(value, belnetor.OfficeLine.Wawi.RENROZO.Basic.Interop.abaNullableCur)
                     If tmp.bHasValue Then
@@ -260,6 +260,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                     End If
                 Catch ex As Exception
                     System.Diagnostics.Debug.Assert(True, ex.Message)
+                    Throw
                 End Try
             End Set
         End Property
@@ -285,6 +286,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                     End If
                 Catch ex As Exception
                     System.Diagnostics.Debug.Assert(True, ex.Message)
+                    Throw
                 End Try
             End Set
         End Property
@@ -310,6 +312,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                     End If
                 Catch ex As Exception
                     System.Diagnostics.Debug.Assert(True, ex.Message)
+                    Throw
                 End Try
             End Set
         End Property
@@ -335,6 +338,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                     End If
                 Catch ex As Exception
                     System.Diagnostics.Debug.Assert(True, ex.Message)
+                    Throw
                 End Try
             End Set
         End Property
@@ -360,6 +364,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                     End If
                 Catch ex As Exception
                     System.Diagnostics.Debug.Assert(True, ex.Message)
+                    Throw
                 End Try
             End Set
         End Property
@@ -385,6 +390,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
                     End If
                 Catch ex As Exception
                     System.Diagnostics.Debug.Assert(True, ex.Message)
+                    Throw
                 End Try
             End Set
         End Property
