@@ -195,7 +195,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
         End If
       End Get
       Set(value As draroRel.abaNullableCur)
-        ' Exceptions from the cast or assignment are caught and not rethrown. The caller gets no
+        ' Exceptions from the cast or assignment are caught and rethrown. The caller gets the
         ' error, and WertNum keeps its previous value. oNdtWertDate behaves the same way.
         Try
           Dim tmp = DirectCast(value, belnetor.OfficeLine.Wawi.RENROZO.Basic.Interop.abaNullableCur)
@@ -206,6 +206,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
           End If
         Catch ex As Exception
           System.Diagnostics.Debug.Assert(True, ex.Message)
+          Throw
         End Try
       End Set
     End Property
@@ -232,6 +233,7 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
 
         Catch ex As Exception
           System.Diagnostics.Debug.Assert(True, ex.Message)
+          Throw
         End Try
       End Set
     End Property
