@@ -401,6 +401,7 @@ Public Class GesamtRueckmeldung
                             ' this run.
                             rm.Execute(Me.IstDialogErfassung)
                             rm.Errors.MoveTo(Me.Errors)
+                            _mandant.MainDevice.Use2ndConnection = True
                         End If
 
                     End If
@@ -431,7 +432,6 @@ Public Class GesamtRueckmeldung
                     semaphoreMainDb.Dispose()
                     semaphoreMainDb = Nothing
                     semaphoreMainDb = sems
-                    sems.Dispose()
                     sems = Nothing
                 Loop
             End If
@@ -594,6 +594,7 @@ Public Class GesamtRueckmeldung
         Catch ex As Exception
             ' 5036 is always logged. 5000 with the exception text is added only for exceptions
             ' other than RueckmeldungOfficeLineException.
+            If Me.Errors Is Nothing Then Me.Errors = New ApplicationStateInfo()
             Me.Errors.AppendError(5036, My.Resources.ErrorTransactionRollbackFormat(Me.BelegHandleFA))
 
             If Not TypeOf ex Is RueckmeldungOfficeLineException Then
