@@ -78,7 +78,7 @@ Partial Public Class Rueckmeldung
 										Next
 									End If
 									If existsInOldSplitPos Then
-										If rmSplitpos IsNot Nothing Then
+										If rmSplitpos IsNot Nothing AndAlso rmSplitpos.Lagerplaetze IsNot Nothing Then
 											For Each rmLP In rmSplitpos.Lagerplaetze
 												If rmLP.PlatzHandle = lp.PlatzHandle Then
 													' The first matching place wins here, unlike the
