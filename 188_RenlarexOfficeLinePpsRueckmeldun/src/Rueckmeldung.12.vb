@@ -85,15 +85,8 @@ Partial Public Class Rueckmeldung
             Dim rmGesamtZeitBetrieb As Decimal
 
             Using rsBela As IGenericRecordset = _mandant.MainDevice.GenericConnection.OpenRecordset(sSql)
-                ' Rows are ordered by DatumZeitStart, so for types 1 and 4 the first row gives the
-                ' earliest start. For other types datumStart keeps its default.
-                If Not rsBela.EOF Then
-                    If RueckmeldungTyp = 1 Or _
-                       RueckmeldungTyp = 4 Then
-                        datumStart = rsBela.GetDateTime("DatumZeitStart")
-                    End If
-                End If
-
+                ' Rows are ordered by DatumZeitStart, so for types 1 and 4 the first counted row
+                ' with a start date gives the earliest start. For other types datumStart keeps its default.
                 While Not rsBela.EOF
                     'Rueckmeldungstyp ermitteln
                     If rsBela.GetInt16("Status") = 0 AndAlso rsBela.GetInt32("BatchID") = 0 Then
@@ -139,6 +132,7 @@ Partial Public Class Rueckmeldung
                     If RueckmeldungTyp = 1 Or _
                        RueckmeldungTyp = 4 Then
                         If pruefen = True Then
+                            If datumStart = Nothing AndAlso rsBela.GetNullableDateTime("DatumZeitStart").HasValue Then datumStart = rsBela.GetDateTime("DatumZeitStart")
                             'zeiten zusammen rechnen
                             If rsBela.GetNullableDateTime("DatumZeitStart").HasValue And rsBela.GetNullableDateTime("DatumZeitEnde").HasValue Then
                                 ' The duration is in hours. For example, 08:00 to 12:30 is 4.5.
