@@ -282,9 +282,9 @@ Partial Public Class Rueckmeldung
             Exit Sub
         End If
         MengeBasis = ArtikelMengen.Transform(Me.MengeGut, Me.UmrechnungsfaktorLme, True, Me.NksBasis, ME_MaterialZugangsbewertung.AutomatischeErkennung)
-        ' The unit price is based on the base unit. For example, EinzelpreisIst 10 and
+        ' The unit price is based on the base unit. For example, GesamtpreisIst 10 and
         ' MengeBasis 4 give 2.5.
-        Me.EinstandspreisEinzeln = Mathematic.Round(Me.EinzelpreisIst / MengeBasis, 4)
+        Me.EinstandspreisEinzeln = Mathematic.Round(Me.GesamtpreisIst / MengeBasis, 4)
 
         Me.LagerJob = New LagerJob(_mandant, Me.DatumZeitStart, Me.MandantenJahr, False)
         With Me.LagerJob
