@@ -80,11 +80,11 @@ Partial Public Class Rueckmeldung
       _bag.ShortValues("CancelSave") = 0 'hier kann ein GARRITIX per Reference das Speichern unterbinden
       If Not _mandant.ExecuteGARRITIX(GarritixListId.FKMeld_SaveStart, New GarritixContextParameterBag(_bag)) Then
         Errors.AppendError(6932, My.Resources.ErrorGARRITIX)
-        Throw New ExecuteGarritixOfficeLineException(System.Enum.GetName(GetType(GarritixListId), GarritixListId.FKMeld_BeforeSave))
+        Throw New ExecuteGarritixOfficeLineException(System.Enum.GetName(GetType(GarritixListId), GarritixListId.FKMeld_SaveStart))
       End If
       If _bag.ExistParameter("CancelSave") AndAlso CBool(_bag.ShortValues("CancelSave")) Then
         Errors.AppendError(6932, My.Resources.ErrorGARRITIX)
-        Throw New ExecuteGarritixOfficeLineException(System.Enum.GetName(GetType(GarritixListId), GarritixListId.FKMeld_BeforeSave))
+        Throw New ExecuteGarritixOfficeLineException(System.Enum.GetName(GetType(GarritixListId), GarritixListId.FKMeld_SaveStart))
       End If
 
       Select Case RueckmeldungTyp
@@ -171,7 +171,6 @@ Partial Public Class Rueckmeldung
             If Not semaphore Is Nothing Then semaphore.Dispose()
             semaphore = Nothing
             semaphore = semaphore2
-            If Not semaphore2 Is Nothing Then semaphore2.Dispose()
             semaphore2 = Nothing
           End While
         End If
