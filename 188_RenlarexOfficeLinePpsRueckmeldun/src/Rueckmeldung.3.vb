@@ -336,7 +336,7 @@ Partial Public Class Rueckmeldung
           CType(Me._mandant.MainDevice, GenericDevice).GenericConnection.RollbackTransaction()
         End If
         If Not TypeOf ex Is RueckmeldungOfficeLineException Then
-          Errors.AppendError(5000, My.Resources.Resources.ErrorRueckmeldungDeleteFormat(Err, ErrorToString))
+          Errors.AppendError(5000, My.Resources.Resources.ErrorRueckmeldungDeleteFormat(Err.Number, ErrorToString()))
         ElseIf Errors.IsEmpty() Then
           Errors.AppendException(ex)
         End If
