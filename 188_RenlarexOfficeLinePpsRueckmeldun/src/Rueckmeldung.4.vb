@@ -88,9 +88,9 @@ Partial Public Class Rueckmeldung
       Case 1 'Arbeitseinsatz
         ' Labour and downtime reports are still deleted. The warning only tells the caller that
         ' the resource bookings stay as they are.
-        Errors.AppendError(6000, My.Resources.WarningBelegungen)
+        If Errors IsNot Nothing Then Errors.AppendError(6000, My.Resources.WarningBelegungen)
       Case 4 'Stillstand
-        Errors.AppendError(6000, My.Resources.WarningBelegungen)
+        If Errors IsNot Nothing Then Errors.AppendError(6000, My.Resources.WarningBelegungen)
     End Select
 
     DeleteRueckmeldungPhysically(0, False)
