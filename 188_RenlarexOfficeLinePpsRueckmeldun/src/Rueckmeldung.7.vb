@@ -528,8 +528,9 @@ Partial Public Class Rueckmeldung
 		' Looks for the saved feedback of the same document position. Its quantity at a place
 		' may offset the stock check below.
 		If RueckmeldungenBatchlauf.RueckmeldungenSaved Is Nothing = False Then
-			For Each gespeicherteRueckmeldung In RueckmeldungenBatchlauf.RueckmeldungenSaved.Values
-				If gespeicherteRueckmeldung.BelegPositionsHandle = Me.BelegPositionsHandle Then
+			For Each kandidatRueckmeldung As Rueckmeldung In RueckmeldungenBatchlauf.RueckmeldungenSaved.Values
+				If kandidatRueckmeldung.BelegPositionsHandle = Me.BelegPositionsHandle Then
+					gespeicherteRueckmeldung = kandidatRueckmeldung
 					Exit For
 				End If
 			Next
