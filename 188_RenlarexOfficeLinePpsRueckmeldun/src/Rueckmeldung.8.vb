@@ -197,13 +197,9 @@ Partial Public Class Rueckmeldung
 
         Dim umrechnungsMengeGut = ArtikelMengen.Transform(MengeGut, UmrechnungsfaktorLme, True, NksBasis, 0)
 
-        If RueckmeldungTyp = 7 Then
-            ' Type 7 derives the unit cost from the total price, other types from the unit price.
-            ' Both divide by the converted quantity and round to 4 places.
-            EinstandspreisEinzeln = Mathematic.Round(GesamtpreisIst / umrechnungsMengeGut, 4)
-        Else
-            EinstandspreisEinzeln = Mathematic.Round(EinzelpreisIst / umrechnungsMengeGut, 4)
-        End If
+        ' The unit cost is derived from the total price, divided by the converted quantity and
+        ' rounded to 4 places.
+        EinstandspreisEinzeln = Mathematic.Round(GesamtpreisIst / umrechnungsMengeGut, 4)
 
         If Not RueckmeldungTyp = 4 Then
             If MengeGut = 0 Then Return
@@ -491,8 +487,8 @@ Partial Public Class Rueckmeldung
                     Next
                 End If
                 ' New location objects keep this position's place and stock out of the next one.
-                lagerplatzAbgang = New Lagerplatz(_mandant, DatumZeitEnde)
-                lagerplatzZugang = New Lagerplatz(_mandant, DatumZeitEnde)
+                lagerplatzAbgang = New Lagerplatz(_mandant, DatumZeitStart)
+                lagerplatzZugang = New Lagerplatz(_mandant, DatumZeitStart)
             Next
         End If
 
