@@ -363,7 +363,6 @@ Partial Public Class Rueckmeldung
                             einzelPreis = (Me.GesamtpreisIst * dr.GetDecimal("Menge")) / MengeGut
                         Else
                             If fertigmeldungSumMenge <> Decimal.Zero Then einzelPreis = (Me.GesamtpreisIst * dr.GetDecimal("Menge")) / fertigmeldungSumMenge
-                            GesamtpreisIst = Decimal.Zero
                         End If
                     End If
 
@@ -381,6 +380,7 @@ Partial Public Class Rueckmeldung
                     End If
                 End If
             Loop
+            If Not delete AndAlso MengeGut = Decimal.Zero Then GesamtpreisIst = Decimal.Zero
 
             ' The good quantity of this feedback in base units, passed with its total value to
             ' the average purchase price calculation.
