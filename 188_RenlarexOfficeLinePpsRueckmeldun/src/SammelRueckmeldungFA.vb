@@ -402,6 +402,7 @@ Public Class SammelRueckmeldungFa
       SplitLagerCollectionSet(spos, spos.LagerplatzHandle)
     Next spos
 
+    result = True
     Return result
 
   End Function
