@@ -225,6 +225,7 @@ Public Class Sammelrueckmeldung
         End Try
 
         ArbeitsplatzPositionenRead()
+        ret = True
         Return ret
     End Function
 
@@ -682,10 +683,11 @@ Public Class Sammelrueckmeldung
             material.RestMenge -= rueckmeldungsMengeSoll
 
             ' If this booking overshoots the remainder, it is cut back to what was left. For
-            ' example, a remainder of 5 and a booking of 8 leave the remainder at -3 and book
-            ' 5.
+            ' example, a remainder of 5 and a booking of 8 book 5 and leave the remainder at
+            ' 0.
             If material.RestMenge < 0 Then
                 rueckmeldungsMengeSoll += material.RestMenge
+                material.RestMenge = 0
             End If
         Else
             ' In Lagereinheit umrechnen mit Artikelnummer aus Positionstabelle
