@@ -117,11 +117,14 @@ Public Class Split
                         ' Storage details are read with the booked SplitIndex, before any
                         ' renumbering below.
                         LagerdetailsReadIn(splitPosition)
-                        ' A taken index moves the position to Count + 1. For example, with
-                        ' keys 1, 2 and 3 and a booked row for another article at index 2, the
-                        ' new position gets key 4.
+                        ' A taken index moves the position to the first free key from Count + 1
+                        ' on. For example, with keys 1, 2 and 3 and a booked row for another
+                        ' article at index 2, the new position gets key 4.
                         If _splitPositionen.ContainsKey(splitPosition.SplitIndex) Then
                             splitPosition.SplitIndex = _splitPositionen.Count + 1
+                            Do While _splitPositionen.ContainsKey(splitPosition.SplitIndex)
+                                splitPosition.SplitIndex += 1
+                            Loop
                             _splitPositionen.Add(splitPosition.SplitIndex, splitPosition)
                         Else
                             _splitPositionen.Add(splitPosition.SplitIndex, splitPosition)
@@ -170,6 +173,7 @@ Public Class Split
             ' After saving, the booked and current quantities agree again.
             splitPosition.MengeOld = splitPosition.Menge
         Next
+        Return True
     End Function
 
     ''' <summary>
