@@ -14,8 +14,8 @@ namespace belnetor.AbsatzplanKI.Data
         /// </summary>
         public static IEnumerable<string> GetOperativPlan(IDbConnection conn, IDbTransaction trans, short manId, short planart)
         {
-            var sql = @"SELECT Plannummer FROM ELBELORArtikelplanung WITH(READUNCOMMITTED) WHERE Mandant = @Mandant AND Planart = @Planart AND CAST(PlanungStart AS date) <= GETDATE() AND CAST(PlanungEnde AS date) >= GETDATE()";
-            return conn.Query<string>(sql, new { Mandant = manId, Planart = planart });
+            var sql = @"SELECT Plannummer FROM ELBELORArtikelplanung WITH(READUNCOMMITTED) WHERE Mandant = @Mandant AND Planart = @Planart AND CAST(PlanungStart AS date) <= GETDATE() AND CAST(PlanungEnde AS date) >= CAST(GETDATE() AS date)";
+            return conn.Query<string>(sql, new { Mandant = manId, Planart = planart }, transaction: trans);
         }
     }
     #endregion
