@@ -74,7 +74,7 @@ LEFT OUTER JOIN ELBELORVariantenAnzeigeTexte WITH(READUNCOMMITTED) ON KHKVKBeleg
             commandText += @"
   AND KHKVKBelegePositionen.MengeBasis > 0
   AND KHKVKBelegarten.StatistikWirkungUmsatz = 1
-  AND CAST(KHKVKBelegePositionen.Liefertermin AS DATE) < GETDATE()
+  AND CAST(KHKVKBelegePositionen.Liefertermin AS DATE) < CAST(GETDATE() AS DATE)
 GROUP BY KHKVKBelegePositionen.Artikelnummer, KHKVKBelegePositionen.AuspraegungID
 ORDER BY Artikelnummer, AuspraegungID
 ";
@@ -147,7 +147,7 @@ LEFT OUTER JOIN ELBELORVariantenAnzeigeTexte WITH(READUNCOMMITTED) ON ELBELORLag
             commandText += @"
   AND ELBELORLagerplatzbuchungen.MengeBasis > 0
   AND ELBELORLagerbewegungsarten.Bestandswirkung = 1
-  AND CAST(ELBELORLagerplatzbuchungen.Bewegungsdatum AS DATE) < GETDATE()
+  AND CAST(ELBELORLagerplatzbuchungen.Bewegungsdatum AS DATE) < CAST(GETDATE() AS DATE)
 GROUP BY ELBELORLagerplatzbuchungen.Artikelnummer, ELBELORLagerplatzbuchungen.AuspraegungID
 ORDER BY Artikelnummer, AuspraegungID
 ";
