@@ -108,11 +108,13 @@ namespace belnetor.AbsatzplanKI.Data
                     Mandant = manId,
                     ImportTyp = "w"
                 }, trans).FirstOrDefault();
+            if (importItem == null)
+                return null;
 
             // Import-Positionen holen
             commandText = @"SELECT Mandant, ImportId, ID, Artikelnummer, AuspraegungsID, Date, Vorhersage, EnsembleMean, ARIMA, SARIMAX, HWES, XGB, DeepLearning, BestesModell, GAM FROM abaArtikelPlanVorhersagen WITH(READUNCOMMITTED) WHERE Mandant = @Mandant AND ImportId = @ImportId  ORDER BY ImportId DESC, Date ASC";
             TraceLog.LogVerbose(commandText);
-            // If no import of this type exists, importItem is null and reading ImportId throws.
+            // If no import of this type exists, null has already been returned above.
             IEnumerable<VorhersageImportSubItem> importSubItems = conn.QueryWithUserFields<VorhersageImportSubItem>(commandText,
                 new
                 {
@@ -141,10 +143,12 @@ namespace belnetor.AbsatzplanKI.Data
                     Mandant = manId,
                     ImportTyp = "m"
                 }, trans).FirstOrDefault();
+            if (importItem == null)
+                return null;
             // Import-Positionen holen
             commandText = @"SELECT abaArtikelPlanVorhersagen.Mandant, abaArtikelPlanVorhersagen.ImportId, abaArtikelPlanVorhersagen.Artikelnummer, abaArtikelPlanVorhersagen.AuspraegungsID
    , CAST(CAST(DATEPART(YEAR, MIN(abaArtikelPlanVorhersagen.Date)) AS varchar(4)) + '-' + FORMAT(DATEPART(MONTH, MIN(abaArtikelPlanVorhersagen.Date)),'00') + '-01' AS date) AS Date
-   , SUM(Vorhersage) AS Vorhersage, SUM(EnsembleMean) AS EnsembleMean, SUM(ARIMA) AS ARIMA, SUM(SARIMAX) AS SARIMAX, SUM(HWES) AS HWES, SUM(RF) AS RF, SUM(DeepLearning) AS DeepLearning 
+   , SUM(Vorhersage) AS Vorhersage, SUM(EnsembleMean) AS EnsembleMean, SUM(ARIMA) AS ARIMA, SUM(SARIMAX) AS SARIMAX, SUM(HWES) AS HWES, SUM(XGB) AS XGB, SUM(DeepLearning) AS DeepLearning 
    FROM abaArtikelPlanVorhersagen WITH(READUNCOMMITTED) 
    INNER JOIN abaDisDatum ON abaDisDatum.Datum = abaArtikelPlanVorhersagen.Date
 WHERE Mandant = @Mandant AND ImportId = @ImportID 
