@@ -4,6 +4,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
+using System.Runtime.ExceptionServices;
 
 namespace belnetor.Disposition
 {
@@ -101,15 +102,15 @@ namespace belnetor.Disposition
                 // entry, and then the original exception is thrown again.
                 try
                 {
-                    AutoDispoValidator.ValidateStuecklistenHierarchie(conn, null, manId);
+                    AutoDispoValidator.ValidateStuecklistenHierarchie(conn, trans, manId);
                 }
                 catch (ArgumentException ex2)
                 {
                     AusfuerungsZeitenData.LogStart(conn, trans, manId, ex2.Message);
-                    throw ex;
+                    ExceptionDispatchInfo.Capture(ex).Throw();
                 }
 
-                throw ex;
+                throw;
             }
 
 
