@@ -145,7 +145,7 @@ namespace belnetor.Disposition
             Sollmenge = menge;
 			foreach (var item in SubItems.Where(i => i.Menge > 0))
 			{
-				item.SetSollMenge(menge * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 0));
+				item.SetSollMenge(menge * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 1));
 			}
 		}
 		internal void SetMengeNichtVerfuegbar(decimal menge, string meldung = null)
@@ -158,7 +158,7 @@ namespace belnetor.Disposition
             // Going up removes shrinkage and converts back by factor / Menge. The top node then
             // spreads the shortage down again through SetMengenichtVerfuegbarFromParent.
             if (SchwundSatz != null)
-                menge -= menge * (decimal)SchwundSatz / 100;
+                menge = menge / (1 + (decimal)SchwundSatz / 100);
 
             if (Parent != null)
 				Parent.SetMengeNichtVerfuegbar(menge * (UmrechnungsFaktor ?? 0) / (Menge ?? 0), meldung);
@@ -217,7 +217,7 @@ namespace belnetor.Disposition
 
 			decimal res = ((MengeFromBestand ?? 0) + (MengeGedeckt ?? 0));
             if (SchwundSatz != null)
-                res -= res * (decimal)SchwundSatz / 100;
+                res = res / (1 + (decimal)SchwundSatz / 100);
 
             return  res * (UmrechnungsFaktor ?? 0) / (Menge ?? 1);
 		}
