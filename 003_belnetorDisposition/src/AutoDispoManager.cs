@@ -98,7 +98,7 @@ namespace belnetor.Disposition
 					foreach(var i in item)
 						i.DistributeBestandSkiped = true;
 
-					AuftraegeSkiped.Add(item.First().CollectionKey, AuftraegeArtikelCache[item.First().CollectionKey]);
+					AuftraegeSkiped[item.First().CollectionKey] = AuftraegeArtikelCache[item.First().CollectionKey];
 					continue;
 				}
 
