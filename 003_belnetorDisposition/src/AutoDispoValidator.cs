@@ -32,6 +32,7 @@ namespace belnetor.Disposition
             public void AddChild(StueckListenNode node)
 			{
 				node.Parent = this;
+				Children.Add(node);
 				node.Validate();
 			}
 
@@ -56,6 +57,7 @@ namespace belnetor.Disposition
 			public StueckListenNode Clone()
 			{
 				var clone = (StueckListenNode)MemberwiseClone();
+				clone.Children = new List<StueckListenNode>();
 				foreach(var child in Children)
 					clone.Children.Add(child.Clone());
 
@@ -89,8 +91,11 @@ namespace belnetor.Disposition
 			foreach (var stueckliste in stueckisteGrouped)
 			{
 				StueckListenNode head = null;
-				head = new StueckListenNode() { Artikelnummer = stueckliste.Key};
-				result.Add(head.Artikelnummer, head);
+				if (!result.TryGetValue(stueckliste.Key, out head))
+				{
+					head = new StueckListenNode() { Artikelnummer = stueckliste.Key};
+					result.Add(head.Artikelnummer, head);
+				}
 
 				foreach (var element in stueckliste)
 				{
