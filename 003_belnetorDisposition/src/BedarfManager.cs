@@ -48,7 +48,7 @@ namespace belnetor.Disposition
                 var first = ordered.First();
 
                 var periodeVon = first.Sollstarttermin.GetValueOrDefault();
-                var periodeBis = ordered.Last().Sollendetermin.GetValueOrDefault();
+                var periodeBis = ordered.Max(o => o.Sollendetermin.GetValueOrDefault());
 
                 // The stock from bestaende is added at most once per group: the flag is cleared
                 // after the first period that passes WiederVerfuegbarDatum.
@@ -175,7 +175,7 @@ namespace belnetor.Disposition
 
                 // Inclusive bound: an order due exactly on periodeBis still falls into a final
                 // period.
-                for (int laufIndex = 1; termin <= periodeBis; laufIndex++)
+                for (int laufIndex = 1; laufIndex == 1 || termin <= periodeBis; laufIndex++)
                 {
                     // nächster Periode
                     var nextTermin = startTermin.AddDays((laufIndex * first.Beschaffungszyklus.GetValueOrDefault()) + first.Wiederbeschaffungszeit.GetValueOrDefault());
