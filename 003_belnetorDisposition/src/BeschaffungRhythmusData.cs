@@ -30,8 +30,8 @@ namespace belnetor.Disposition
             var sql = @"select * from abaDisBeschaffungRhythmus where Mandant = @manId";
             var result = conn.Query<BeschaffungRhythmusItem>(sql, new { manId }, transaction: trans, buffered: true);
             // Keyed by ProduktGruppe, with each list sorted by DatumVon so later lookups can walk
-            // periods in order. Rows with a null ProduktGruppe make ToDictionary throw.
-            var dict = result.GroupBy(a => a.ProduktGruppe)
+            // periods in order. Rows with a null ProduktGruppe have no key and are left out.
+            var dict = result.Where(a => a.ProduktGruppe != null).GroupBy(a => a.ProduktGruppe)
                     .ToDictionary(a => a.Key,
                         a => a.OrderBy(x => x.DatumVon).ToList());
             return dict;
