@@ -21,7 +21,7 @@ namespace belnetor.Disposition.Bestand
         {
 
             // distinct also includes PlanOffenVergangenheit, so one article key can appear more
-            // than once if that value differs.
+            // than once if that value differs; CalculateParallel keeps one row per key.
             var sql = @"select distinct Artikelnummer, AuspraegungId, Standort, PlanOffenVergangenheit from abaDisArtikelStatistik with (readuncommitted) where Mandant = @manId";
 
             return conn.Query< ArtikelStatisticItem >(sql, new { manId = manId }, trans);
@@ -53,10 +53,10 @@ union all
         {
             var sqlconn = conn as System.Data.SqlClient.SqlConnection;
             if (sqlconn == null) throw new System.NotSupportedException("Only SqlConnection Supported");
-            // Replaces the whole projection for the Mandant; the delete runs in the transaction,
-            // while the bulk insert is given no transaction.
+            // Replaces the whole projection for the Mandant; the delete and the bulk insert both
+            // run in the transaction.
             conn.Execute("delete from abaDisLagerbestandZukunft where Mandant = @mandant", new { mandant = mandant }, trans);
-            sqlconn.BulkInsert("abaDisLagerbestandZukunft", items, null, 0);            
+            sqlconn.BulkInsert("abaDisLagerbestandZukunft", items, null, 0, trans as System.Data.SqlClient.SqlTransaction);            
         }
 
         /// <summary>
@@ -83,7 +83,9 @@ union all
                             .ToDictionary(a => a.Key, a => a.ToList());
 
             var artikeln =
-                GetArtikeln(conn, trans, manId);
+                GetArtikeln(conn, trans, manId)
+                .GroupBy(a => ArtikelStandortKey(a.Artikelnummer, a.AuspraegungId, a.Standort))
+                .Select(g => g.First());
 
             var artikelqueue = new BlockingCollection<ArtikelStatisticItem>();
 
