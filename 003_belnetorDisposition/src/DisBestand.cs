@@ -115,7 +115,9 @@ namespace belnetor.Disposition
                                       Menge = zugang.MengeBasis.GetValueOrDefault(),
                                       Charge =
                                           $"{Artikelnummer.Trim()}:{AuspraegungID}:{Standort.Trim()} Zugang: {zugang.Bewegungsdatum.GetValueOrDefault().ToString("dd.MM.yyyy")}",
-                                      Verfallsdatum = zugang.Bewegungsdatum.GetValueOrDefault().AddDays(artikelItem.RestlaufzeitGewoehlich),
+                                      Verfallsdatum = artikelItem.RestlaufzeitGewoehlich <= 0
+                                          ? DateTime.MaxValue
+                                          : zugang.Bewegungsdatum.GetValueOrDefault().AddDays(artikelItem.RestlaufzeitGewoehlich),
                                       ValidFrom = zugang.Bewegungsdatum.GetValueOrDefault()
                                   });
                 }
@@ -129,6 +131,7 @@ namespace belnetor.Disposition
                 Bestaende.Add(new BestandItem
                               {
                                   Menge = bestand, 
+                                  Verfallsdatum = DateTime.MaxValue,
                                   ValidFrom = DateTime.MinValue
                               });
 
@@ -137,6 +140,7 @@ namespace belnetor.Disposition
                     Bestaende.Add(new BestandItem
                                   {
                                       Menge = zugang.MengeBasis.GetValueOrDefault(),
+                                      Verfallsdatum = DateTime.MaxValue,
                                       ValidFrom = zugang.Bewegungsdatum.GetValueOrDefault()
                                   });
                 }
@@ -230,15 +234,16 @@ namespace belnetor.Disposition
                     return results;
                 }
 
-                BestandBasis = BestandBasis - charge.BestandBasisAvailable;
-                required -= charge.BestandBasis.GetValueOrDefault();
+                var verfuegbar = charge.BestandBasisAvailable.GetValueOrDefault();
+                BestandBasis = BestandBasis - verfuegbar;
+                required -= verfuegbar;
                 results.Add(new BestandItem
                             {
-                                Menge = charge.BestandBasis.GetValueOrDefault(),
+                                Menge = verfuegbar,
                                 Charge = charge.Charge,
                                 Verfallsdatum = charge.Verfallsdatum
                             });
-                charge.BestandBasis = 0;
+                charge.BestandBasis = charge.BestandBasis - verfuegbar;
             }
 
             return results;
@@ -404,7 +409,8 @@ namespace belnetor.Disposition
             if (available < bestand)
                 _logger.Error("BestandCollection " + CollectionKey + ". Something wrong with bestand, total is less than expected top level Bestand");
             //take rest of bestand from this collection
-            Pull(rest, zuTermin, false);
+            if (rest > 0)
+                Pull(rest, zuTermin, false);
         }
     }
 
