@@ -24,7 +24,9 @@ namespace belnetor.Disposition.Dispostapel
 
             var result = conn.QueryWithUserFieldsFirstOrDefault<DispostapelItem>(sql, new { Mandant = manId, stapelkennung = stapelkennung }, trans);
 
-            // Throws NullReferenceException when no header matches, because result is null here.
+            // When no header matches, result is null and is returned without lines.
+            if (result == null)
+                return null;
             result.Positionen.AddRange(GetPosList(conn, trans, manId, stapelkennung));
 
             return result;
