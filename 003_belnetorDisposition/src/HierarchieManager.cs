@@ -261,7 +261,7 @@ namespace belnetor.Disposition
                 {
                     var values = bestandCol.Values.Where(b => b.ValidFrom <= forTermin);
                     if (_manConfig.MhdAusschliessen)
-                        values = values.Where(b => b.Verfallsdatum > item.Sollendetermin);
+                        values = values.Where(b => b.Verfallsdatum == null || b.Verfallsdatum > item.Sollendetermin);
                     // Only the part of safety stock not covered by stock valid by the pull date,
                     // and not yet expired if expiry is excluded, is booked as demand.
                     var sm = sicherHeitsBestand - values.Sum(b => b.Menge);
