@@ -123,9 +123,9 @@ namespace belnetor.Disposition
         public static void UpdateSummenGeaendert(IDbConnection conn, IDbTransaction trans, short manId, string benutzer, string bereich, string standort)
         {
             var whereClause = $"{Table}.Mandant = @Mandant AND {Table}.Benutzer = @Benutzer AND {Table}.IstGeaendert = -1";
-            // The subqueries match on Benutzer and IstGeaendert only, not on Mandant, so each sum
-            // covers the user's changed rows in every Mandant.
-            var whereClause2 = $"abaDisArtikelStatistikBenutzer.Benutzer = {Table}.Benutzer AND abaDisArtikelStatistikBenutzer.IstGeaendert = -1";
+            // The subqueries match on Mandant, Benutzer and IstGeaendert, so each sum covers the
+            // user's changed rows in the same Mandant.
+            var whereClause2 = $"abaDisArtikelStatistikBenutzer.Mandant = {Table}.Mandant AND abaDisArtikelStatistikBenutzer.Benutzer = {Table}.Benutzer AND abaDisArtikelStatistikBenutzer.IstGeaendert = -1";
             // A null standort adds no site filter; the unused @Standort parameter is still passed
             // as null.
             if (standort != null)
