@@ -49,6 +49,8 @@ namespace belnetor.GeplanteAufgaben.Disposition
             bool reIndex = ConversionHelper.ToInt32(belnetor.Shared.FromSage.StringExpression.GetParameter(prm, "IndexReorganize".ToLower(), "0")) == -1;
 
             // Staging tables are cleared before the model runs.
+            try
+            {
             DisJobData.ClearTables(this._conn, null);
             global::belnetor.Disposition.DisModel dm = new global::belnetor.Disposition.DisModel();
             List<TrackMessage> msgLst = new List<TrackMessage>();
@@ -58,7 +60,11 @@ namespace belnetor.GeplanteAufgaben.Disposition
 
             dm.Execute(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), null, man.Id, what, msgLst, reIndex);
 
-            sema.Dispose();
+            }
+            finally
+            {
+                sema.Dispose();
+            }
         }
     }
 }
