@@ -457,7 +457,7 @@ namespace belnetor.Mde
                 pos.SessionID = SessionID;
                 pos.AenderungsNr = AenderungsNr;
 
-                RowGuid = Guid.NewGuid();
+                pos.RowGuid = Guid.NewGuid();
                 // Runs after this position's own keys are set, so its children receive the updated
                 // values.
                 pos.UpdateKeys();
