@@ -122,6 +122,7 @@ namespace belnetor.Mde
 		{
 			var clone = (MdeBelegPositionReferenzCh)this.MemberwiseClone();
 			clone.Analysen = new List<MdeBelegPositionReferenzChAnalyse>();
+			clone.Parameters = new Dictionary<string, object>(Parameters);
 			clone.Parent = parent;
 			foreach (var item in Analysen)
 				clone.Analysen.Add(item.Clone());
