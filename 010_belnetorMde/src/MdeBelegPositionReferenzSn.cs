@@ -109,7 +109,7 @@ namespace belnetor.Mde
 		}
 
 		[SqlIgnoreProperty]
-		public Dictionary<string, object> Parameters { get; } = new Dictionary<string, object>();
+		public Dictionary<string, object> Parameters { get; private set; } = new Dictionary<string, object>();
 
 	/// <summary>
 	/// Parent is taken only from the argument, so a call without one leaves the copy with no
@@ -120,6 +120,7 @@ namespace belnetor.Mde
 			var clone = (MdeBelegPositionReferenzSn)this.MemberwiseClone();
 
 			clone.Parent = parent;
+			clone.Parameters = new Dictionary<string, object>(this.Parameters);
 
 			return clone;
 		}
