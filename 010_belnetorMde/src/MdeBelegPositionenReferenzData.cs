@@ -432,13 +432,12 @@ namespace belnetor.Mde
             // Status is always written to the current table, whatever mode the positions were read
             // from.
             var tableName = GetModeTable(TableMode.Standard);
-            // Rows are identified by the document keys plus MdeBelPosId and ReferenzBelPosId.
-            // ReferenzBelPosStID is not part of the key, so every row sharing those two IDs
-            // receives the same values.
+            // Rows are identified by the document keys plus MdeBelPosId, ReferenzBelPosId and
+            // ReferenzBelPosStID, the same keys Get uses to tell positions apart.
             var sql = $"update {tableName} SET IstVerarbeitet=@IstVerarbeitet, MengeVerarbeitet=@MengeVerarbeitet "
                     + ",MdeFehler=@MdeFehler, MdeWarnungen=@MdeWarnungen "
                     + $"where {_clause} and MdeBelPosId = @MdeBelPosId " +
-                    " and ReferenzBelPosId = @ReferenzBelPosId";
+                    " and ReferenzBelPosId = @ReferenzBelPosId and ReferenzBelPosStID = @ReferenzBelPosStID";
 
             // One statement is run per position inside the caller's transaction. A position that
             // matches no row changes nothing, and the affected count is not checked.
@@ -455,11 +454,11 @@ namespace belnetor.Mde
         public static void UpdateBelegResults(IDbConnection conn, IDbTransaction trans, IEnumerable<MdeBelegPositionReferenz> posRefs)
         {
             var tableName = GetModeTable(TableMode.Standard);
-            // Uses the same key as the status update, so it also affects every row sharing
-            // MdeBelPosId and ReferenzBelPosId regardless of ReferenzBelPosStID.
+            // Uses the same key as the status update: MdeBelPosId, ReferenzBelPosId and
+            // ReferenzBelPosStID.
             var sql = $"update {tableName} SET BelegnummerELBELOR=@BelegnummerELBELOR, BelIdELBELOR=@BelIdELBELOR, BelPosIdELBELOR=@BelPosIdELBELOR "
                     + $"where {_clause} and MdeBelPosId = @MdeBelPosId " +
-                    " and ReferenzBelPosId = @ReferenzBelPosId";
+                    " and ReferenzBelPosId = @ReferenzBelPosId and ReferenzBelPosStID = @ReferenzBelPosStID";
 
             foreach (var item in posRefs)
             {
