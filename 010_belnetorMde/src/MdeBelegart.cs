@@ -420,13 +420,14 @@ namespace belnetor.Mde
 	{
 		static List<MdeBelegartenFreigabeEinstellungenArtikelItem> _items;
 		static bool _getInitialized;
+		static short _getManId;
+		static string _getKennzeichen;
 
 		public static IEnumerable<MdeBelegartenFreigabeEinstellungenArtikelItem> Get(IDbConnection conn, IDbTransaction trans, short manId, string kennzeichen)
 		{
-			// The first call's result is kept for the lifetime of the process. Later calls return
-			// it even for a different manId or kennzeichen, and rows changed in the database
-			// afterwards are never seen.
-			if (_getInitialized)
+			// The last call's result is kept and returned again while manId and kennzeichen stay
+			// the same; rows changed in the database afterwards are not seen in that case.
+			if (_getInitialized && _getManId == manId && _getKennzeichen == kennzeichen)
 				return _items;
 
 			_items = new List<MdeBelegartenFreigabeEinstellungenArtikelItem>();
@@ -437,13 +438,15 @@ namespace belnetor.Mde
 			var sql = @"select m.Aktiv, isnull(isnull(m.Artikelgruppe, a.Artikelgruppe), '*') as Artikelgruppe, isnull(m.Artikelnummer, '*') as Artikelnummer, m.AuspraegungId, m.ID, isnull(m.Kennzeichen, '*') as Kennzeichen, m.Kommentar, m.Mandant, m.Modus " +
 						"from abaMdeBelegartenFreigabeEinstellungenArtikel m with(readuncommitted) " +
 						"left join ELBELORArtikel a with(readuncommitted) on a.Mandant = m.Mandant and a.Artikelnummer = m.Artikelnummer " +
-						"where m.Mandant = @manId and isnull(m.Aktiv, 0) = -1 and m.Kennzeichen in ('*', @kennzeichen)";
+						"where m.Mandant = @manId and isnull(m.Aktiv, 0) = -1 and isnull(m.Kennzeichen, '*') in ('*', @kennzeichen)";
 			var values = conn.Query<MdeBelegartenFreigabeEinstellungenArtikelItem>(sql, new {manId, kennzeichen}, transaction: trans, buffered: true);
 			foreach (var v in values)
 				_items.Add(v);
 
 			// The flag is set only after the query succeeds, so a failed query leaves the next
 			// call to try again.
+			_getManId = manId;
+			_getKennzeichen = kennzeichen;
 			_getInitialized = true;
 			return _items;
 		}
