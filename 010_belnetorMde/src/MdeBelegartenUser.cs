@@ -11,7 +11,7 @@ namespace belnetor.Mde
     {
         #region Fields
         /// <summary>
-        /// One dictionary per connection string; its keys carry Mandant, Kennzeichen and user name.
+        /// One dictionary per connection string, Mandant and aktiv flag; its keys carry Mandant, Kennzeichen and user name.
         /// </summary>
         private static readonly ConcurrentDictionary<string, Dictionary<string, List<MdeBelegartenUser>>> _cache = new ConcurrentDictionary<string, Dictionary<string, List<MdeBelegartenUser>>>();
         #endregion
@@ -28,9 +28,9 @@ namespace belnetor.Mde
         }
         public static Dictionary<string, List<MdeBelegartenUser>> Get(IDbConnection conn, IDbTransaction trans, Int16 manId, Boolean aktiv = true)
         {
-            // The cache key ignores manId and aktiv, so the first call per connection fixes the
-            // Mandant and filter for all later ones. Loaded results are always cached.
-            if (_cache.TryGetValue(conn.ConnectionString, out var dict))
+            // The cache key combines connection, manId and aktiv. Loaded results are always cached.
+            var cacheKey = $"{conn.ConnectionString}|{manId}|{aktiv}";
+            if (_cache.TryGetValue(cacheKey, out var dict))
                 return dict;
 
             var sql = "select * from " +
@@ -38,18 +38,18 @@ namespace belnetor.Mde
             var items = conn.Query<MdeBelegartenUser>(sql, new
             {
                 Mandant = manId
-            }, trans).GroupBy(b => new { b.Kennzeichen, b.UserName });
+            }, trans).GroupBy(b => GetKey(manId, b.Kennzeichen, b.UserName));
 
             dict = new Dictionary<string, List<MdeBelegartenUser>>();
             foreach (var item in items)
             {
-                var key = GetKey(manId, item.Key.Kennzeichen, item.Key.UserName);
+                var key = item.Key;
                 var list = new List<MdeBelegartenUser>();
                 list.AddRange(item.Select(b => b));
                 dict.Add(key, list);
             }
 
-            _cache.AddOrUpdate(conn.ConnectionString, dict, (key, oldValue) => dict);
+            _cache.AddOrUpdate(cacheKey, dict, (key, oldValue) => dict);
             return dict;
         }
         /// <summary>
