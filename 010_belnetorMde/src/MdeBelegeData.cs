@@ -526,11 +526,14 @@ namespace belnetor.Mde
             string sql = "delete from " + GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegeLadungstraegerData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegeEigenschaftenData.GetModeTable(tableMode) + " where " + _clause + ";";
+            sql += "delete from " + MdeBelegeBilderData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenEigenschaftenData.GetModeTable(tableMode) + " where " + _clause + ";";
+            sql += "delete from " + MdeBelegePositionenLadungstraegerData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenReferenzData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenReferenzChData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenReferenzChAnalysenData.GetModeTable(tableMode) + " where " + _clause + ";";
+            sql += "delete from " + MdeBelegePositionenReferenzColliData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenReferenzSnData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenReferenzPalData.GetModeTable(tableMode) + " where " + _clause + ";";
             sql += "delete from " + MdeBelegePositionenReferenzPalCollisData.GetModeTable(tableMode) + " where " + _clause + ";";
