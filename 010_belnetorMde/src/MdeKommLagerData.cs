@@ -94,7 +94,8 @@ namespace belnetor.Mde
         public static IEnumerable<MdeKommLager> Get(IDbConnection conn, IDbTransaction trans,MdeKommLagerShortItem item)
         {
             string sb = @"select * from abaTmpMdeKommissionierlagerFuellen with (readuncommitted) where Mandant = @Mandant and ConnId = @ConnID and Artikelnummer = @Artikelnummer" +
-                " and AuspraegungId = @AuspraegungID and Stuecklistentyp = @Stuecklistentyp";
+                " and (AuspraegungId = @AuspraegungID or (AuspraegungId is null and @AuspraegungID is null))" +
+                " and (Stuecklistentyp = @Stuecklistentyp or (Stuecklistentyp is null and @Stuecklistentyp is null))";
 			if (!string.IsNullOrWhiteSpace(item.HerkunftsLagerkennung))
 				sb += " and HerkunftsLagerkennung = @HerkunftsLagerkennung";
 			if (!string.IsNullOrWhiteSpace(item.ZielLagerkennung))
