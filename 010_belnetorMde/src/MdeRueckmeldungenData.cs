@@ -99,9 +99,9 @@ namespace belnetor.Mde
         public static List<MdeRueckmeldung> GetOpenedRueckmeldungen(IDbConnection conn, IDbTransaction trans, Int16 manId, int faBelId, int faBelPosId, string mdeErfasser, TableMode tableMode)
         {
             var items = GetOpenedRueckmeldungen(conn, trans, manId, faBelId, faBelPosId, tableMode);
-            // Case-insensitive match on the start user; a record with null MdeErfasserStart throws
-            // here.
-            return items.Where(r => r.MdeErfasserStart.ToLower() == mdeErfasser.ToLower()).ToList();
+            // Case-insensitive match on the start user; a record with null MdeErfasserStart is
+            // skipped.
+            return items.Where(r => r.MdeErfasserStart?.ToLower() == mdeErfasser.ToLower()).ToList();
         }
         public static List<MdeRueckmeldung> Get2Verarbeiten(IDbConnection conn, IDbTransaction trans, Int16 manId, Int16[] rueckmeldungTypen, int selectTopData)
         {
