@@ -113,7 +113,11 @@ namespace belnetor.OfficeLine.Integration.Print
               
 
                 // Send the ping request and wait for response.
-                PingReply pingReply = pingSender.Send (pingServer, pingTimeout, buffer, options);
+                PingReply pingReply;
+                using (pingSender)
+                {
+                    pingReply = pingSender.Send (pingServer, pingTimeout, buffer, options);
+                }
 
                 if (pingReply.Status == IPStatus.Success)
                 {
