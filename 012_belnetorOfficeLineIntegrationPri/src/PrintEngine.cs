@@ -126,6 +126,7 @@ namespace belnetor.OfficeLine.Integration.Print
                 getReportNamedParameter(belegHandle, sprache, reportBezeichnung, erfassungsart, variante, istKopie, istInfodruck, istArchivdruck, aenderungsNr, istSchlussrechnungInErfassung);
                 _istExport = true;
                 _belegHandle = belegHandle;
+                _fileName = fileName;
                 // The default set always contains $StandardPrinter. The null branch only covers a
                 // collection without it.
                 var stdPrinter = _namedParameters.FromName("$StandardPrinter");
@@ -142,6 +143,7 @@ namespace belnetor.OfficeLine.Integration.Print
                 // For export, the printer is overwritten with this fixed name, whatever _printer
                 // holds.
                 stdPrinter.Value = "PDF-XChange";
+                _viewModel.OnError -= _viewModel_OnError;
                 _viewModel.OnError+= _viewModel_OnError;
                 _viewModel.PrintReport(_endpointComplete, username, secPassword, "Abf", reportPart, _namedParameters, sprache, istAsync);
             }
