@@ -7,6 +7,7 @@ using Renlarex.OfficeLine.Wawi.BelegEngine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Text;
 using static belnetor.OfficeLine.Integration.abaEnum;
@@ -104,7 +105,7 @@ namespace belnetor.OfficeLine.Integration.Print
             // For info prints, old info-print rows dated before this one are removed from every
             // connection; otherwise only the current connection's rows go.
             if (PrepareInfoDruck)
-                clause.AppendFormat("InfodruckID > 0 AND InfodruckDatum < CONVERT(DATETIME,'{0}', 104)", InfodruckDatum);
+                clause.AppendFormat("InfodruckID > 0 AND InfodruckDatum < CONVERT(DATETIME,'{0}', 104)", InfodruckDatum.ToString("dd.MM.yyyy HH:mm:ss", CultureInfo.InvariantCulture));
             else
                 clause.AppendFormat("ConnID = {0}", ConnectionID);
 
@@ -210,6 +211,7 @@ namespace belnetor.OfficeLine.Integration.Print
             catch (Exception ex)
             {
                 Tools.TraceLog().Error(ex.Message);
+                throw;
             }
         }
 
