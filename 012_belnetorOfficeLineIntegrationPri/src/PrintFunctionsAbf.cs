@@ -262,11 +262,11 @@ namespace belnetor.OfficeLine.Integration.Print
             if (Value.Contains("{A0Matchcode}")) Value = Value.Replace("{A0Matchcode}", ConversionHelper.ToString(this._beleg.A0Matchcode));
             if (Value.Contains("{Zeitstempel}"))
             {
-                // The hh pattern is the 12-hour clock, so 14:05:09 is written as 020509 in
-                // yyyyMMddhhmmss and can clash with 02:05:09.
+                // The HH pattern is the 24-hour clock, so 14:05:09 is written as 140509 in
+                // yyyyMMddHHmmss and does not clash with 02:05:09.
                 DateTime datum = new DateTime();
                 datum = DateTime.Now;
-                Value = Value.Replace("{Zeitstempel}", ConversionHelper.ToString(datum.ToString("yyyyMMddhhmmss")));
+                Value = Value.Replace("{Zeitstempel}", ConversionHelper.ToString(datum.ToString("yyyyMMddHHmmss")));
             }
 
             return Value;
