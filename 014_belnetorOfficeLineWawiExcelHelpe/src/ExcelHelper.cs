@@ -241,9 +241,9 @@ namespace belnetor.OfficeLine.Wawi.ExcelHelper
                 {
                     Debug.WriteLine(string.Format("Export fehlgeschlagen! {0}", ex.Message));
                     errors.AppendError(25020, ex.Message);
-                    // The error is recorded here and rethrown. The outer catch records it a second
-                    // time and returns false, so a failed export produces two 25020 entries.
-                    throw;
+                    // The error is recorded here and the method returns false, so a failed export
+                    // produces one 25020 entry.
+                    return false;
                 }
 
                 return true;
