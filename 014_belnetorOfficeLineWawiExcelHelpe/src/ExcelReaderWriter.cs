@@ -92,9 +92,10 @@ namespace belnetor.OfficeLine.Wawi.ExcelHelper
                         dataAdapter.SelectCommand = cmd; // Set the command object as the SELECT command for the adapter.
 
                         // Schema names usually end in "$", e.g. "Daten$" gives the table "Daten".
-                        // Names that don't end in "$" still lose their last character, and an
-                        // empty name throws.
-                        var temp = new DataTable(sheetName.Remove(sheetName.Length - 1, 1));
+                        // Surrounding quotes are removed, and names that don't end in "$" are
+                        // kept as they are.
+                        string tableName = sheetName.Trim('\'');
+                        var temp = new DataTable(tableName.EndsWith("$") ? tableName.Substring(0, tableName.Length - 1) : tableName);
                         // Fill opens and closes the connection for each sheet because the
                         // connection is not opened here.
                         dataAdapter.Fill(temp);
@@ -316,10 +317,9 @@ namespace belnetor.OfficeLine.Wawi.ExcelHelper
                                 // The value is parsed back from its current-culture string and
                                 // written with the invariant culture, so 1,5 under German settings
                                 // is written as 1.5. DBNull fails to parse and becomes NULL.
-                                if (double.TryParse(dataTable.Rows[rowIndex][column].ToString(), out value))
+                                if (TryParseDouble(dataTable.Rows[rowIndex][column], out value))
                                 {
-                                    // Boolean columns map to FLOAT, but "True" never parses as a
-                                    // double, so boolean values are always written as NULL.
+                                    // Boolean columns map to FLOAT and are written as 1 or 0.
                                     cmd.AppendFormat(" {0},", value.ToString(CultureInfo.InvariantCulture));
                                 }
                                 else
@@ -392,6 +392,16 @@ namespace belnetor.OfficeLine.Wawi.ExcelHelper
             }
         }
 
+        private static bool TryParseDouble(object data, out double value)
+        {
+            if (data is bool)
+            {
+                value = (bool)data ? 1 : 0;
+                return true;
+            }
+            return double.TryParse(data.ToString(), out value);
+        }
+
         /// <summary>
         /// Builds one line for a row, with text columns wrapped in textSeparator and columns joined
         /// by columnSeparator.
@@ -429,9 +439,9 @@ namespace belnetor.OfficeLine.Wawi.ExcelHelper
                         case ExcelDataTypes.FLOAT:
                             {
                                 double value;
-                                // Unparsable or null numbers, and all booleans, become an empty
-                                // field rather than NULL.
-                                if (double.TryParse(dataRow[col].ToString(), out value))
+                                // Unparsable or null numbers become an empty field rather than
+                                // NULL. Booleans become 1 or 0.
+                                if (TryParseDouble(dataRow[col], out value))
                                 {
                                     newVal = value.ToString(CultureInfo.InvariantCulture);
                                 }
@@ -568,8 +578,7 @@ namespace belnetor.OfficeLine.Wawi.ExcelHelper
             map.Add(ClassDataTypes.LONG, ExcelDataTypes.FLOAT);
             map.Add(ClassDataTypes.STRING, ExcelDataTypes.CHAR);
             map.Add(ClassDataTypes.DATE, ExcelDataTypes.DATE);
-            // Booleans map to FLOAT, but their "True"/"False" text does not parse as a number, so
-            // they end up as NULL or an empty field.
+            // Booleans map to FLOAT and are written as 1 or 0.
             map.Add(ClassDataTypes.BOOL, ExcelDataTypes.FLOAT);
             map.Add(ClassDataTypes.DECIMAL, ExcelDataTypes.CURRENCY);
             map.Add(ClassDataTypes.DOUBLE, ExcelDataTypes.FLOAT);
