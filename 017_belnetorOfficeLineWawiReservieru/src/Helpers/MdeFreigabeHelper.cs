@@ -399,6 +399,7 @@ namespace belnetor.OfficeLine.Wawi.Reservierungen.Mde.Helpers
                 // Batches with the "EK:"/"PPS:" prefixes are not copied into the capture position.
                 if (
                     addChargen &&
+                    r.Charge != null &&
                     !r.Charge.StartsWith("EK:") &&
                     !r.Charge.StartsWith("PPS:"))
                     AddReservierungenCharge(r, mdePosRef);
