@@ -120,9 +120,9 @@ namespace belnetor.RENROZO.Chargen
                 var splitted = chargeItem.Charge.Split('.');
                 if (int.TryParse(splitted[splitted.Length - 1], out split))
                 {
-                    // Cuts the digits plus the dot; split.ToString() must match the text, so
-                    // "A.02" becomes base "A." (length of "2" is 1).
-                    chargenummer = chargenummer.Substring(0, chargenummer.Length - split.ToString().Length - 1);
+                    // Cuts the text after the last dot plus the dot itself, so "A.02" becomes
+                    // base "A".
+                    chargenummer = chargenummer.Substring(0, chargenummer.Length - splitted[splitted.Length - 1].Length - 1);
                 }
 
             }
