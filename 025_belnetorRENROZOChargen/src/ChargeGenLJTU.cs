@@ -21,8 +21,8 @@ namespace belnetor.RENROZO.Chargen
             string maschienenNrPadded = chargeItem.MaschinenNr.PadLeft(2, '0');
             string year = chargeItem.ErstelltDatum.GetValueOrDefault().Year.ToString().Substring(3);
             string dayOfYear = chargeItem.ErstelltDatum.GetValueOrDefault().DayOfYear.ToString().PadLeft(3, '0');
-            // "hh" is the 12-hour clock, so 01:05 and 13:05 give the same "0105".
-            string minute = chargeItem.ErstelltDatum.GetValueOrDefault().ToString("hhmm");
+            // "HH" is the 24-hour clock, so 01:05 gives "0105" and 13:05 gives "1305".
+            string minute = chargeItem.ErstelltDatum.GetValueOrDefault().ToString("HHmm");
 
             chargeItem.Charge = maschienenNrPadded + year + dayOfYear + minute;
             return chargeItem;
