@@ -238,7 +238,7 @@ namespace belnetor.RENROZO.Chargen
                 string chTemp = chNummer + counter.ToString(zaehlerFormat);
                 // The cache is checked first, to avoid a database round trip for numbers just
                 // produced in this run.
-                bool chargeExists = _cacheChargenGenerated.Exists(c => c.Artikel == artikel.Artikelnummer && c.AuspraegungId == charge.AuspraegungId && c.Charge == chTemp);
+                bool chargeExists = _cacheChargenGenerated.Exists(c => (chargennummerRegel == ChargennummerRegeln.Gemeinsam || (c.Artikel == artikel.Artikelnummer && c.AuspraegungId == charge.AuspraegungId)) && c.Charge == chTemp);
                 if (chargeExists)
                 {
                     counter++;
