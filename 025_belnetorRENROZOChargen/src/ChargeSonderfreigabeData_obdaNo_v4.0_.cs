@@ -58,9 +58,8 @@ namespace belnetor.RENROZO.Chargen
         public static IEnumerable<ChargeSonderfreigabeItem> GetAktiv(IDbConnection conn, IDbTransaction trans,
             short mandant, string artikel, int auspraegungId, string charge)
         {
-            // Only rows with Aktiv = -1 count as active, the same value the reset methods test
-            // for.
-            string sqlStatement = "select * from " + Table + " with (readuncommitted) where " + BaseClause + " and Aktiv = -1";
+            // Only rows with Aktiv <> 0 count as active, the same test the reset methods use.
+            string sqlStatement = "select * from " + Table + " with (readuncommitted) where " + BaseClause + " and Aktiv <> 0";
             var parameter = new
             {
                 Mandant = mandant,
@@ -87,7 +86,7 @@ namespace belnetor.RENROZO.Chargen
             // Only active rows with one of the listed reasons change, so inactive rows keep their
             // earlier stamp. Dapper expands "in @Sonderfreigaben" into one parameter per array
             // element.
-            string sqlClause = " Mandant = @Mandant and Artikelnummer = @Artikelnummer and AuspraegungID = @AuspraegungID and Charge = @Charge and Aktiv = -1 and Sonderfreigabe in @Sonderfreigaben";
+            string sqlClause = " Mandant = @Mandant and Artikelnummer = @Artikelnummer and AuspraegungID = @AuspraegungID and Charge = @Charge and Aktiv <> 0 and Sonderfreigabe in @Sonderfreigaben";
             string sqlCmd = "update dalnoViaSonderfreigaben set Aktiv = 0, StatusDatum = @StatusDatum, StatusBearbeiter = @StatusBearbeiter where " + sqlClause;
             var param = new { Mandant = mandant, Artikelnummer = artikel, AuspraegungId = auspraegungId, Charge = charge, sonderfreigaben = sonderfreigaben, StatusDatum = System.DateTime.Now, StatusBearbeiter = benutzer ?? string.Empty };
 
@@ -104,7 +103,7 @@ namespace belnetor.RENROZO.Chargen
         /// </summary>
         public static void ResetAllSonderfreigaben(IDbConnection conn, IDbTransaction trans, short mandant, string artikel, int auspraegungId, string charge, string benutzer)
         {
-            string sqlClause = " Mandant = @Mandant and Artikelnummer = @Artikelnummer and AuspraegungID = @AuspraegungID and Charge = @Charge and Aktiv = -1";
+            string sqlClause = " Mandant = @Mandant and Artikelnummer = @Artikelnummer and AuspraegungID = @AuspraegungID and Charge = @Charge and Aktiv <> 0";
             string sqlCmd = "update dalnoViaSonderfreigaben set Aktiv = 0, StatusDatum = @StatusDatum, StatusBearbeiter = @StatusBearbeiter where " + sqlClause;
             var param = new { Mandant = mandant, Artikelnummer = artikel, AuspraegungId = auspraegungId, Charge = charge, StatusDatum = System.DateTime.Now, StatusBearbeiter = benutzer };
 
