@@ -52,9 +52,9 @@ namespace belnetor.RENROZO.Chargen
             {
                 case "VERFALLSDATUM (ÄLTESTES MHD AUS MATERIALENTNAHMEN)":
                     return new MhdGenMaMhdToFertigmeldung();
-                // This rule name returns MhdGenDefault, not MhdGenMonatsendeStichtag15.
+                // This rule name returns MhdGenMonatsendeStichtag15.
                 case "VERFALLSDATUM (MONATSENDE, STICHTAG=15)":
-                    return new MhdGenDefault();
+                    return new MhdGenMonatsendeStichtag15();
                 default:
                     return new MhdGenDefault();
             }
