@@ -108,9 +108,8 @@ namespace belnetor.RENROZO.Chargen.Wareneinsatz
                         auspraegungId != newAuspraegungId ||
                         charge != newCharge)
                     {
-                        // The existence check prevents duplicate rows but does not stop the
-                        // recursion. A cycle across several batches still recurses until maxLevel
-                        // ends it, or without end when maxLevel is 0.
+                        // The existence check prevents duplicate rows, and the recursion only
+                        // continues into batches that were not recorded yet.
                         query = "IF NOT EXISTS (SELECT 1 FROM tdalnoViaNachweis t1 ";
                         query += " WHERE t1.ConId = @ConnId AND t1.Mandant = @Mandant AND t1.Artikelnummer = @Artikelnummer AND t1.AuspraegungID = @AuspraegungID AND t1.Charge = @Charge) ";
                         query += "INSERT INTO tdalnoViaNachweis (ConId, Mandant, Artikelnummer, AuspraegungID, Charge) ";
@@ -118,11 +117,12 @@ namespace belnetor.RENROZO.Chargen.Wareneinsatz
                         query += "(@ConnId, @Mandant, @Artikelnummer, @AuspraegungID, @Charge)";
 
                         var par2 = new { ConnId = connId, Mandant = mandantId, Artikelnummer = newArtikelnummer, AuspraegungID = newAuspraegungId, Charge = newCharge };
+                        bool isNew = conn.ExecuteScalar<int>("SELECT COUNT(1) FROM tdalnoViaNachweis t1 WHERE t1.ConId = @ConnId AND t1.Mandant = @Mandant AND t1.Artikelnummer = @Artikelnummer AND t1.AuspraegungID = @AuspraegungID AND t1.Charge = @Charge", par2, tran) == 0;
                         conn.Execute(query, par2, tran);
 
-                        // The recursion goes into batches that already existed as well, so shared
-                        // sub-trees are walked again.
-                        if (maxLevel == 0 || level < maxLevel)
+                        // Without a depth limit, batches that already existed are not walked
+                        // again; with one, a shorter path may still reach further.
+                        if (maxLevel == 0 ? isNew : level < maxLevel)
                         {
                             FillChargenOutSub(conn, tran,
                                 connId, mandantId, newArtikelnummer, newAuspraegungId, newCharge,
