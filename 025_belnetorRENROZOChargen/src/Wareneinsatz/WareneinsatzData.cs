@@ -57,15 +57,20 @@ namespace belnetor.RENROZO.Chargen.Wareneinsatz
             conn.Execute(sql, param, tran);
         }
 
+        private static readonly System.Random JobIdRandom = new System.Random(System.Guid.NewGuid().GetHashCode());
+        private static readonly object JobIdRandomLock = new object();
+
         /// <summary>
         /// Job numbers are random in 1..32766, because Random.Next excludes the upper bound; they
-        /// are not reserved. Two calls close together can give the same value, since a new Random
-        /// is seeded each time, and another job may already use the number.
+        /// are not reserved. One shared generator is used, but two calls can still give the same
+        /// value by chance, and another job may already use the number.
         /// </summary>
         private static int GetWareneinsatzJobIdIntern()
         {
-            var rnd = new System.Random();
-            return (rnd.Next(1, short.MaxValue));
+            lock (JobIdRandomLock)
+            {
+                return (JobIdRandom.Next(1, short.MaxValue));
+            }
         }
 
         /// <summary>
@@ -77,7 +82,7 @@ namespace belnetor.RENROZO.Chargen.Wareneinsatz
             jobIdIn = GetWareneinsatzJobIdIntern();
             jobIdOut = 0;
             // GetWareneinsatzJobIdIntern never returns 0, so only the jobIdIn check matters. If
-            // both calls share a seed, the loop repeats until the time-based seed changes.
+            // both calls give the same value, the loop draws again.
             do
             {
                 jobIdOut = GetWareneinsatzJobIdIntern();
