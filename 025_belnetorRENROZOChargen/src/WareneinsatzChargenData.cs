@@ -116,15 +116,15 @@ namespace belnetor.RENROZO.Chargen
                 "  select wFM.Mandant, wFM.BelID, wFM.KeyValue, wMA.KeyValue as WEKeyValue " +
                 "   from abaWareneinsatzChargenDetailsFM wFM with (readuncommitted) " +
                 "  cross join (" +
-                "      select wMA.KeyValue, SUM(wMA.Menge) as MengeMA from abaWareneinsatzChargenDetailsMA wMA with (readuncommitted) " +
+                "      select wMA.BelID, wMA.KeyValue, SUM(wMA.Menge) as MengeMA from abaWareneinsatzChargenDetailsMA wMA with (readuncommitted) " +
                 "      where wMA.Mandant = @Mandant and wMA.BelID in @BelIds";
             if (wareneinsatzChargePpsRueckmeldungTyp == WareneinsatzChargePpsRueckmeldungTyp.PpsRmTypMaterial && rueckmeldungId > 0)
             {
                 sql += " and wMA.RueckmeldungID = @rueckmeldungId";
             }
 
-            sql += " group by wMA.KeyValue " +
-                " ) wMA where wFM.Mandant = @Mandant and wFM.BelId in @BelIds";
+            sql += " group by wMA.BelID, wMA.KeyValue " +
+                " ) wMA where wFM.Mandant = @Mandant and wFM.BelId in @BelIds and wMA.BelID = wFM.BelID";
 
             if (wareneinsatzChargePpsRueckmeldungTyp == WareneinsatzChargePpsRueckmeldungTyp.PpsRmTypFertigmeldung && rueckmeldungId > 0)
             {
