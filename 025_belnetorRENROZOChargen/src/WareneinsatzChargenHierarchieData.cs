@@ -19,10 +19,9 @@ namespace belnetor.RENROZO.Chargen
 
         public static IEnumerable<string> Get(IDbConnection conn, IDbTransaction trans, short manId, string keyValue, WareneinsatzStatus wareneinsatzStatus)
         {
-            // The LIKE with wildcards on both sides is a substring match on the whole
-            // ';'-separated path, so a key that is part of a longer key also matches. A null key
+            // The LIKE matches the key as a whole element of the ';'-separated path. A null key
             // becomes empty, which matches every row of the Mandant.
-            var query = "select distinct KeyValueFirstLevel from " + GetTable(wareneinsatzStatus) + " where Mandant = @Mandant and KeyValueLevel like '%' + @KeyValue + '%'";
+            var query = "select distinct KeyValueFirstLevel from " + GetTable(wareneinsatzStatus) + " where Mandant = @Mandant and (@KeyValue = '' or ';' + KeyValueLevel + ';' like '%;' + @KeyValue + ';%')";
             var result = conn.Query<string>(query, new { Mandant = manId, KeyValue = keyValue ?? string.Empty }, trans, true);
             return result;
         }
@@ -59,7 +58,7 @@ namespace belnetor.RENROZO.Chargen
             ", CASE c.MitAufloesenWareneinsatz WHEN 0 THEN p.[Level] ELSE p.[Level] + 1 END AS [Level] " +
             ", CAST(CONCAT(RIGHT('00' + CAST(CASE c.MitAufloesenWareneinsatz WHEN 0 THEN p.[Level] ELSE p.[Level] + 1 END AS varchar(2)), 2), ':', PARSENAME(REPLACE(p.LevelIndex, ':', '.'), 1), CASE WHEN CHARINDEX(':', p.LevelIndex) > 0 THEN '' ELSE '' END, '.', RIGHT('0000' + CAST(ROW_NUMBER() OVER (PARTITION BY p.WareneinsatzID ORDER BY c.Artikelnummer, c.AuspraegungID, c.Charge, c.WEKeyValue, "+
             "        c.WareneinsatzID) AS varchar(4)), 4)) AS varchar(4096)) AS LevelIndex, c.MitAufloesenWareneinsatz " +
-            "FROM dbo.abaWareneinsatzChargen AS c WITH (READUNCOMMITTED)  INNER JOIN RECURSIVE AS p ON p.Mandant = c.Mandant AND p.Artikelnummer  = c.WEArtikelnummer AND p.AuspraegungID  = c.WEAuspraegungID AND p.Charge = c.WECharge WHERE p.MitAufloesenWareneinsatz = -1  AND CHARINDEX(c.WEKeyValue + ';', p.KeyValueLevel + ';') = 0) " +
+            "FROM dbo.abaWareneinsatzChargen AS c WITH (READUNCOMMITTED)  INNER JOIN RECURSIVE AS p ON p.Mandant = c.Mandant AND p.Artikelnummer  = c.WEArtikelnummer AND p.AuspraegungID  = c.WEAuspraegungID AND p.Charge = c.WECharge WHERE p.MitAufloesenWareneinsatz = -1  AND CHARINDEX(';' + c.WEKeyValue + ';', ';' + p.KeyValueLevel + ';') = 0) " +
             "INSERT INTO " + table + " (WareneinsatzID, Mandant, BelID, Artikelnummer, AuspraegungID, Charge, KeyValue, MengeFM " +
             ", WEArtikelnummer, WEAuspraegungID, WECharge, WEKeyValue, MengeMA, Faktor, FaktorToFirstLevel " +
             ", KeyValueFirstLevel, KeyValueLevel, [Level], LevelIndex, MitAufloesenWareneinsatz) " +
@@ -94,14 +93,14 @@ namespace belnetor.RENROZO.Chargen
             query += " ), RECURSIVE AS ( SELECT * FROM Wareneinsatz UNION ALL SELECT c.WareneinsatzID, c.Mandant, c.BelID, c.Artikelnummer, c.AuspraegungID, c.Charge, c.KeyValue, c.MengeFM " +
             ",c.WEArtikelnummer, c.WEAuspraegungID, c.WECharge, c.WEKeyValue, c.MengeMA " +
             ", CASE c.MitAufloesenWareneinsatz WHEN 0 THEN 0 ELSE c.Faktor END AS Faktor " +
-            ", CASE c.MitAufloesenWareneinsatz WHEN 0 THEN 0 ELSE c.Faktor / NULLIF(p.FaktorToFirstLevel, 0) END AS FaktorToFirstLevel " +
+            ", CASE c.MitAufloesenWareneinsatz WHEN 0 THEN p.FaktorToFirstLevel ELSE p.FaktorToFirstLevel * c.Faktor END AS FaktorToFirstLevel " +
             ", p.KeyValueFirstLevel, CAST(CONCAT(p.KeyValueLevel, ';', c.KeyValue) AS varchar(4096)) AS KeyValueLevel " +
             "	, CASE c.MitAufloesenWareneinsatz WHEN 0 THEN p.[Level] ELSE p.[Level] + 1 END AS [Level] " +
             "	, CAST(CONCAT(p.LevelIndex, '.', RIGHT('0000' + CONVERT(varchar(4), ROW_NUMBER() OVER (PARTITION BY c.KeyValue ORDER BY c.WareneinsatzID)), 4)) AS varchar(4096)) AS LevelIndex " +
             ", c.MitAufloesenWareneinsatz " +
             "FROM dbo.abaWareneinsatzChargen AS c WITH (READUNCOMMITTED) " +
             "INNER JOIN RECURSIVE AS p ON p.Mandant = c.Mandant AND p.WEArtikelnummer = c.Artikelnummer AND p.WEAuspraegungID = c.AuspraegungID AND p.WECharge = c.Charge " +
-            "WHERE p.MitAufloesenWareneinsatz = -1 AND CHARINDEX(CONCAT(c.KeyValue, ';'), CONCAT(p.KeyValueLevel, ';')) = 0 ) " +
+            "WHERE p.MitAufloesenWareneinsatz = -1 AND CHARINDEX(CONCAT(';', c.KeyValue, ';'), CONCAT(';', p.KeyValueLevel, ';')) = 0 ) " +
             "INSERT INTO " + table + " (WareneinsatzID, Mandant, BelID, Artikelnummer, AuspraegungID, Charge, KeyValue, MengeFM " +
             ", WEArtikelnummer, WEAuspraegungID, WECharge, WEKeyValue, MengeMA, Faktor, FaktorToFirstLevel " +
             ", KeyValueFirstLevel, KeyValueLevel, [Level], LevelIndex, MitAufloesenWareneinsatz) " +
