@@ -37,13 +37,13 @@ namespace belnetor.RENROZO.Paletten.Data
 
         private static string GetSerialNumber(int palId, int partition)
         {
-            // Exactly this many zeros are appended. Partition 0 gives 5, so palId 123 becomes
-            // "12300000".
-            int bytes = 5 - partition;
+            // The serial field is this many digits wide, filled with leading zeros. Partition 0
+            // gives 5, so palId 123 becomes "00123".
+            int bytes = 5 + partition;
             if ((bytes) < palId.ToString().Length)
                 throw new ArgumentException($"Not enougth bytes for serial number please check Company Name prefix. {palId.ToString().Length - bytes} more bytes required");
             //PreFill with 0
-            return palId.ToString().PadRight(bytes + palId.ToString().Length, '0');
+            return palId.ToString().PadLeft(bytes, '0');
         }
 
         public static bool ValidateCompanyPrefix(string companyPrefix)
