@@ -83,7 +83,7 @@ namespace belnetor.RENROZO.Paletten
 
         public PalettePosItem AddPosition(IDbConnection conn, IDbTransaction trans, short manId, ArtikelItem artikel, int auspraegungId, MengePositionItem menge, PalettePosItem sourcePalPos)
         {
-            return AddPosition(conn, trans, manId, artikel, sourcePalPos.AuspraegungID.GetValueOrDefault(), menge, sourcePalPos, Lagerwirkung.Normal);
+            return AddPosition(conn, trans, manId, artikel, auspraegungId, menge, sourcePalPos, Lagerwirkung.Normal);
         }
 
         public PalettePosItem AddPosition(IDbConnection conn, IDbTransaction trans, short manId, ArtikelItem artikel, int auspraegungId, MengePositionItem menge, PalettePosItem sourcePalPos, Lagerwirkung lagerwirkung)
