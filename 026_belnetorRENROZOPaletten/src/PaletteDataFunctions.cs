@@ -103,7 +103,7 @@ namespace belnetor.RENROZO.Paletten
             // Only a single non-negative digit fits the first position; any longer value would
             // shift every following digit.
             if (reserveZiffer.ToString().Length > 1)            
-                throw new InvalidCastException("Something is wrong with MAN_PROP_NVE_RESERVEZIFFER Mandant PropertyId: {(int)MandantPropertiesPalettierung.MAN_PROP_NVE_RESERVEZIFFER}");
+                throw new InvalidCastException($"Something is wrong with MAN_PROP_NVE_RESERVEZIFFER Mandant PropertyId: {(int)MandantPropertiesPalettierung.MAN_PROP_NVE_RESERVEZIFFER}");
             
 
             var nveBasis = $"{reserveZiffer}{plantNr}{idPart2}";
