@@ -267,7 +267,7 @@ namespace belnetor.RENROZO.Paletten
         }
 
         [SqlIgnoreProperty]
-        public Dictionary<string, object> Parameters { get; } = new Dictionary<string, object>();
+        public Dictionary<string, object> Parameters { get; private set; } = new Dictionary<string, object>();
 
         [SqlIgnoreProperty]
         public PalettePosChargeItemCollection Chargen { get; internal set; } = new PalettePosChargeItemCollection();
@@ -302,6 +302,7 @@ namespace belnetor.RENROZO.Paletten
             // serial numbers or subpositions at all.
             var clone = (PalettePosItem)MemberwiseClone();
             clone.UserDefinedFields = UserDefinedFields.Clone();
+            clone.Parameters = new Dictionary<string, object>(Parameters);
 
             clone.Chargen = new PalettePosChargeItemCollection();
             clone.Seriennummern = new PalettePosSeriennummerItemCollection();
@@ -596,13 +597,13 @@ namespace belnetor.RENROZO.Paletten
         {
             // Sources are tried in this order: VP, VK, LME, then base weight. A null weight or
             // factor makes the comparison false and skips that branch. Example for VP: weight 12,
-            // VK factor 6, VP factor 2 gives 12 / 6 * 2 = 4 per base unit.
+            // VK factor 6, VP factor 2 gives 12 / (6 * 2) = 1 per base unit.
             if (GewichtVPNetto > 0.0M && (MengeVKUmrechnung * MengeVPUmrechnung) > 0.0M)
-                return (GewichtVPNetto / MengeVKUmrechnung) * MengeVPUmrechnung;
+                return GewichtVPNetto / (MengeVKUmrechnung * MengeVPUmrechnung);
             else if (GewichtVKNetto > 0.0M && MengeVKUmrechnung > 0.0M)
                 return GewichtVKNetto / MengeVKUmrechnung;
-            else if (GewichtLMENetto > 0.0M && MengeVKUmrechnung > 0.0M)
-                return (GewichtLMENetto / MengeVKUmrechnung) * MengeVPUmrechnung;
+            else if (GewichtLMENetto > 0.0M && MengeLagerUmrechnung > 0.0M)
+                return GewichtLMENetto / MengeLagerUmrechnung;
             else if (GewichtBasisNetto > 0.0M)
                 return GewichtBasisNetto;
 
@@ -617,11 +618,11 @@ namespace belnetor.RENROZO.Paletten
         {
             // Same order and formulas as EinzelGewichtBasisNetto, applied to the gross weights.
             if (GewichtVPBrutto > 0.0M && (MengeVKUmrechnung * MengeVPUmrechnung) > 0.0M)
-                return (GewichtVPBrutto / MengeVKUmrechnung) * MengeVPUmrechnung;
+                return GewichtVPBrutto / (MengeVKUmrechnung * MengeVPUmrechnung);
             else if (GewichtVKBrutto > 0.0M && MengeVKUmrechnung > 0.0M)
                 return GewichtVKBrutto / MengeVKUmrechnung;
-            else if (GewichtLMEBrutto > 0.0M && MengeVKUmrechnung > 0.0M)
-                return (GewichtLMEBrutto / MengeVKUmrechnung) * MengeVPUmrechnung;
+            else if (GewichtLMEBrutto > 0.0M && MengeLagerUmrechnung > 0.0M)
+                return GewichtLMEBrutto / MengeLagerUmrechnung;
             else if (GewichtBasisBrutto > 0.0M)
                 return GewichtBasisBrutto;
             return null;
