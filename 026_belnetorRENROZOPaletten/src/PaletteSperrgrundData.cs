@@ -46,13 +46,13 @@ namespace belnetor.RENROZO.Paletten
         }
 
         /// <summary>
-        /// Unlike ResetSonderfreigaben, this filter does not require the row to be active. Reasons
-        /// already released that are in the array get a new FreigabeDatum and FreigabeBearbeiter.
+        /// Only active locks in the array are released, so reasons already released keep their
+        /// FreigabeDatum and FreigabeBearbeiter.
         /// An empty array matches no rows.
         /// </summary>
         public static void ResetSperrgruende(IDbConnection conn, IDbTransaction trans, short mandant, long versandeinheit, short belegjahr, int[] sperrgruende, string benutzer)
         {
-            var clause = $@"Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Sperrgrund in @Sperrgruende";
+            var clause = $@"Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Sperrgrund in @Sperrgruende and IstGesperrt = -1";
             conn.Execute(
                 $"update {Table} set IstGesperrt = 0, FreigabeDatum = @FreigabeDatum, FreigabeBearbeiter = @FreigabeBearbeiter  where {clause}",
                 new { Mandant = mandant, Versandeinheit = versandeinheit, BelegJahr = belegjahr, Sperrgruende = sperrgruende, FreigabeDatum = DateTime.Now, FreigabeBearbeiter = benutzer }, trans, null, null);
