@@ -232,7 +232,10 @@ namespace belnetor.RENROZO.Paletten
                 TrackingEventData.Insert(conn, trans, TrackingQueue);
 
                 if (localTransaction)
+                {
                     trans.Commit();
+                    trans.Dispose();
+                }
                 // Reset after commit so the finally block never rolls back a committed
                 // transaction.
                 localTransaction = false;
@@ -249,7 +252,16 @@ namespace belnetor.RENROZO.Paletten
             finally
             {
                 if (localTransaction)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
             }
 
         }
