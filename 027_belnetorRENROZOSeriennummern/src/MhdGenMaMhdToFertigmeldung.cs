@@ -39,9 +39,9 @@ from ELBELORPpsRueckmeldungen r with (readuncommitted)
        and fbp.BelID = r.BelID
 where r.mandant = @mandant and r.BelId = @belid and r.Typ = 2 and sMA.Verfallsdatum is not null
 ";
-            // With no matching rows, min returns NULL and ExecuteScalar<DateTime> yields
-            // DateTime.MinValue, which is returned as a value rather than null.
-            DateTime mhd = conn.ExecuteScalar<DateTime>(strSqlCommand, new { mandant = manId, belid = seriennummerItem.FaBelId.GetValueOrDefault() }, transaction);
+            // With no matching rows, min returns NULL and ExecuteScalar<DateTime?> yields
+            // null, which is returned as is.
+            DateTime? mhd = conn.ExecuteScalar<DateTime?>(strSqlCommand, new { mandant = manId, belid = seriennummerItem.FaBelId.GetValueOrDefault() }, transaction);
 
             return mhd;
         }
