@@ -52,9 +52,9 @@ namespace belnetor.RENROZO.Seriennummern
             {
                 case "VERFALLSDATUM (ÄLTESTES MHD AUS MATERIALENTNAHMEN)":
                     return new MhdGenMaMhdToFertigmeldung();
-                // This label maps to the default rule, not to MhdGenMonatsendeStichtag15.
+                // This label maps to MhdGenMonatsendeStichtag15.
                 case "VERFALLSDATUM (MONATSENDE, STICHTAG=15)":
-                    return new MhdGenDefault();
+                    return new MhdGenMonatsendeStichtag15();
                 default:
                     return new MhdGenDefault();
             }
