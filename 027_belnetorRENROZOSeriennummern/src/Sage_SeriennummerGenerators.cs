@@ -272,7 +272,7 @@ namespace belnetor.RENROZO.Seriennummern
                 " inner join ELBELORPpsFaBelegePositionen fbp with (readuncommitted) on r.Mandant = fbp.Mandant and r.Artikelnummer = fbp.RessourceNummer and " +
                 " r.AuspraegungID = fbp.AuspraegungID and fbp.BelID = r.BelID "+
                 " where r.mandant = @mandant and r.BelId = @belid and r.Typ = 2 and ISNULL(fbp.USER_UebernahmeSeriennummerInFertigartikel, 0) = -1 "+
-                " and not exists (select 1 from abaSeriennummern sFA where sFA.Mandant = sMA.Mandant and sFA.Seriennummer = sMA.Seriennummer) " + 
+                " and not exists (select 1 from abaSeriennummern sFA where sFA.Mandant = sMA.Mandant and sFA.Artikelnummer = @artikelnummer and sFA.Seriennummer = sMA.Seriennummer) " + 
                 " order by r.RueckmeldungId desc";
             string errorMsg = "Keine Rückmeldungen im FA {0} vorhanden für die Übernahme der Seriennummer in das Fertigprodukt '{1}'.";
             errorMsg = string.Format(errorMsg,seriennummer.FaBelId.GetValueOrDefault(),artikel.Artikelnummer);
@@ -281,7 +281,8 @@ namespace belnetor.RENROZO.Seriennummern
                 sqlGetMaSeriennummerNoSrnExist, new
                 {
                     mandant = manId,
-                    belId = seriennummer.FaBelId.GetValueOrDefault()
+                    belId = seriennummer.FaBelId.GetValueOrDefault(),
+                    artikelnummer = seriennummer.Artikelnummer
                 },
                 transaction,
                 true);
