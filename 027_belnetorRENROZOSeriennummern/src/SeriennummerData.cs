@@ -131,9 +131,9 @@ namespace belnetor.RENROZO.Seriennummern
                 string[] tokens = seriennummerItem.Seriennummer.Split('.');
                 if (int.TryParse(tokens[tokens.Length - 1], out newLfd))
                 {
-                    // The length of the parsed number is used, so a suffix with leading zeros such
-                    // as "A.03" cuts one character too few and yields "A.0.4".
-                    seriennummerBasis = seriennummerBasis.Substring(0, seriennummerBasis.Length - newLfd.ToString().Length - 1);
+                    // The length of the segment text is used, so a suffix with leading zeros such
+                    // as "A.03" is cut whole and yields "A.4".
+                    seriennummerBasis = seriennummerBasis.Substring(0, seriennummerBasis.Length - tokens[tokens.Length - 1].Length - 1);
                 }
             }
 
