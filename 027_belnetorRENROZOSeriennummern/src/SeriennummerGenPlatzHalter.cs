@@ -219,6 +219,7 @@ namespace belnetor.RENROZO.Seriennummern
 				var item = seriennummer.Clone();
 				item.Seriennummer = result2;
 				result.Add(item);
+				_cacheSeriennummernGenerated.Add(item);
 			}
 			return result;
 		}
