@@ -100,7 +100,7 @@ namespace belnetor.RENROZO.Seriennummern
         /// </summary>
         public static IEnumerable<int> GetSperrgrunde(IDbConnection conn, IDbTransaction trans, short manId)
         {
-            var sql = "SELECT CAST(Gruppe AS int) FROM ELBELORGruppen with (readuncommitted) WHERE Mandant = @manId AND Typ = @typ AND ISNUMERIC(Gruppe) = 1 ORDER BY Gruppe";
+            var sql = "SELECT CAST(Gruppe AS int) FROM ELBELORGruppen with (readuncommitted) WHERE Mandant = @manId AND Typ = @typ AND ISNUMERIC(Gruppe) = 1 AND Gruppe NOT LIKE '%[^0-9 +-]%' ORDER BY Gruppe";
             return conn.Query<int>(sql, new { manId = manId, typ = 1250203802 }, trans);
         }
     }
