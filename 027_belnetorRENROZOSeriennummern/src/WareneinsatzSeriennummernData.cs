@@ -165,9 +165,9 @@ public static class WareneinsatzSeriennummernData
 
     public static void Rebuild(IDbConnection conn, IDbTransaction trans, short manId, string benutzer, bool rebuildComplete)
     {
-        // A set holding only 0 has Count 1, so the statements below still add "BelID in @BelIds"
-        // with the value 0. It does not widen the filter to every BelID.
-        Rebuild(conn, trans, manId, new HashSet<int> { 0 }, true, benutzer, rebuildComplete);
+        // An empty set has Count 0, so the statements below drop "BelID in @BelIds" and cover
+        // every BelID of the Mandant.
+        Rebuild(conn, trans, manId, new HashSet<int>(), true, benutzer, rebuildComplete);
     }
 
     public static void Rebuild(IDbConnection conn, IDbTransaction trans, short manId, HashSet<int> belIds, bool rebuildPpsEntries, string benutzer, bool rebuildComplete)
