@@ -21,6 +21,7 @@ namespace belnetor.Sage100.Integration.Data
         /// by every later unfiltered Get.
         /// </summary>
         private static string _table;
+        private static readonly object _tableLock = new object();
 
         public static Dictionary<string, EigenschaftItem> Get(IDbConnection conn, IDbTransaction trans)
         {
@@ -39,10 +40,14 @@ namespace belnetor.Sage100.Integration.Data
                                                        Int32 eigenschaft, String bereich, String table = "abaEigenschaften")
         {
             // An explicit null or blank table keeps whatever table was set before.
-            if (!string.IsNullOrWhiteSpace(table))
-                _table = table;
+            Dictionary<string, EigenschaftItem> dictionary;
+            lock (_tableLock)
+            {
+                if (!string.IsNullOrWhiteSpace(table))
+                    _table = table;
 
-            var dictionary = Get(conn, trans);
+                dictionary = Get(conn, trans);
+            }
 
             // Mandant 0 counts as valid for every company, and Bereich "*" matches every area.
             return dictionary.Values.Where(e => (e.Mandant == 0 || e.Mandant == manId) && e.Eigenschaft == eigenschaft &&
@@ -52,10 +57,14 @@ namespace belnetor.Sage100.Integration.Data
         public static IEnumerable<EigenschaftItem> Get(IDbConnection conn, IDbTransaction trans, Int16 manId,
                                                        String bereich, String table = "abaEigenschaften")
         {
-            if (!string.IsNullOrWhiteSpace(table))
-                _table = table;
+            Dictionary<string, EigenschaftItem> dictionary;
+            lock (_tableLock)
+            {
+                if (!string.IsNullOrWhiteSpace(table))
+                    _table = table;
 
-            var dictionary = Get(conn, trans);
+                dictionary = Get(conn, trans);
+            }
 
             return dictionary.Values.Where(e => (e.Mandant == 0 || e.Mandant == manId) &&
                                                 (e.Bereich == bereich || e.Bereich == "*"));
