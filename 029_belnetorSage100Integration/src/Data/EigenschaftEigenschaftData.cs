@@ -12,7 +12,7 @@ namespace belnetor.Sage100.Integration.Data
     public class EigenschaftEigenschaftData
     {
         /// <summary>
-        /// Cached per connection string and never cleared, so rows added later by other processes
+        /// Cached per connection string and cleared only by Save, so rows added later by other processes
         /// stay invisible until the process restarts.
         /// </summary>
         private static readonly ConcurrentDictionary<string, Dictionary<Int32, EigenschaftEigenschaftItem>> _cache = new ConcurrentDictionary<string, Dictionary<int, EigenschaftEigenschaftItem>>();
@@ -48,11 +48,13 @@ namespace belnetor.Sage100.Integration.Data
 
         public static void Save(IDbConnection conn, IDbTransaction trans, EigenschaftEigenschaftItem item)
         {
-            // Upserts by Eigenschaft; the cache is not updated, so Get keeps returning the old
-            // dictionary.
+            // Upserts by Eigenschaft; the cache entry for this connection is dropped so Get reloads.
             var sql = SqlBuilder.GetSqlUpsertString<EigenschaftEigenschaftItem>(conn, trans, "abaEigenschaftenEigenschaften", "Eigenschaft = @Eigenschaft");
 
             conn.Execute(sql, item, trans);
+
+            Dictionary<Int32, EigenschaftEigenschaftItem> removed;
+            _cache.TryRemove(conn.ConnectionString, out removed);
         }
     }
 }
