@@ -62,19 +62,18 @@ namespace belnetor.Sage100.Integration.Logging
 
         public static void LogVerbose(string message, params object[] args)
         {
-            // Braces are stripped before formatting, so the message can have no {0} placeholders
-            // and args never get into the text.
-            Logger.Verbose(String.Format(message.Replace("{", "").Replace("}", ""), args));
+            // The message is formatted with args first, then braces are stripped from the result.
+            Logger.Verbose((args?.Length > 0 ? String.Format(message, args) : message).Replace("{", "").Replace("}", ""));
         }
 
         public static void LogWarning(string message, params object[] args)
         {
-            Logger.Warning(String.Format(message.Replace("{", "").Replace("}", ""), args));
+            Logger.Warning((args?.Length > 0 ? String.Format(message, args) : message).Replace("{", "").Replace("}", ""));
         }
 
         public static void LogError(this string message, params object[] args)
         {
-            Logger.Error(String.Format(message.Replace("{", "").Replace("}", ""), args));
+            Logger.Error((args?.Length > 0 ? String.Format(message, args) : message).Replace("{", "").Replace("}", ""));
         }
 
         public static void LogException(this Exception ex)
