@@ -23,7 +23,7 @@ public class MailVersandManager
                               bool useSmtpOverTls, bool skipCertValidation, string from, string to, string toCc, string toBcc,
                               string subject, string body, List<string> attachments)
     {
-        var mail = new MailMessage(from, to)
+        using var mail = new MailMessage(from, to)
         {
             // Specify the email body and type (HTML or Plain Text)
             Body = body, IsBodyHtml = true, Subject = subject
