@@ -66,7 +66,8 @@ public class MandantCache
                             result = man;
                             return result;
                         }
-                        man.Dispose();
+                        _cache.TryRemove(collectionKey, out _);
+                        DisposeMandant(man);
                     }
                 }
             }
@@ -74,6 +75,11 @@ public class MandantCache
             {
                 logger.Info("Instantinate Mandant " + collectionKey);
                 var newMandant = MandantProviderFactory.GetMandantProvider(connection).GetMandant(connection) as Mandant;
+                if (newMandant == null)
+                {
+                    result = null;
+                    return result;
+                }
                 newMandant.ParameterBag.StringValues["belnetorInstantinationDate"] = DateTime.Today.ToString("dd.MM.yyyy");
                 if (cache)
                     _cache.AddOrUpdate(collectionKey, newMandant, (k, v) => newMandant);
