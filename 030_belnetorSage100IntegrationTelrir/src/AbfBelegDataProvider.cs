@@ -21,7 +21,7 @@ namespace belnetor.Sage100.Integration.Telrirel
     public class AbfBelegDataProvider : IDisposable
     {
         /// <summary>
-        /// Keyed only by BelId, not by Mandant, so two clients with the same BelId share one entry.
+        /// Keyed only by BelId, not by Mandant, so an entry of another client with the same BelId is replaced on lookup.
         /// Plain Dictionary, not synchronized.
         /// </summary>
         private static readonly Dictionary<int, VKBelegeItem> BelegeVerkauf = new Dictionary<int, VKBelegeItem>();
@@ -101,26 +101,26 @@ namespace belnetor.Sage100.Integration.Telrirel
         {
             // Cache hit returns the same entity instance to every caller. Changes made to it are
             // seen by later callers and are not reloaded from the database.
-            if (BelegeVerkauf.ContainsKey(belid))
+            if (BelegeVerkauf.ContainsKey(belid) && BelegeVerkauf[belid].Mandant == man.Id)
                 return BelegeVerkauf[belid];
 
             var beleg = man.MainDevice.Entities.VKBelege.GetItem(belid, man.Id);
             // A missing document is not cached, so a later lookup queries the database again.
             if (beleg != null)
-                BelegeVerkauf.Add(belid, beleg);
+                BelegeVerkauf[belid] = beleg;
             return beleg;
         }
 
         [CanBeNull]
         public static EKBelegeItem GetBelegEinkauf(Mandant man, int belid)
         {
-            if (BelegeEinkauf.ContainsKey(belid))
+            if (BelegeEinkauf.ContainsKey(belid) && BelegeEinkauf[belid].Mandant == man.Id)
                 return BelegeEinkauf[belid];
 
             // The argument order here (Mandant, BelId) is the reverse of the VK call above.
             var beleg = man.MainDevice.Entities.EKBelege.GetItem(man.Id, belid);
             if (beleg != null)
-            BelegeEinkauf.Add(belid, beleg);
+            BelegeEinkauf[belid] = beleg;
             return beleg;
         }
 
@@ -177,9 +177,8 @@ namespace belnetor.Sage100.Integration.Telrirel
             string sqlview = (erfassungsart == Erfassungsart.Verkauf) ? "KHKVKBelege" : "KHKEKBelege";
             const string sql = "select Liefertermin from {0} with (readuncommitted) where Mandant = @manId and BelId = @belId";
             var resultsql = string.Format(sql, sqlview);
-            // The scalar is read as a non-nullable DateTime, so the only null result is the belId
-            // 0 path.
-            return man.MainDevice.ExecuteScalar<DateTime>(resultsql, new { manId = man.Id, belId });
+            // The scalar is read as a nullable DateTime, so a missing row or date yields null.
+            return man.MainDevice.ExecuteScalar<DateTime?>(resultsql, new { manId = man.Id, belId });
         }
 
         public static bool IsEmpfaenger(Mandant man, string empfaenger, Erfassungsart erfassungsart)
