@@ -478,12 +478,13 @@ namespace belnetor.Sage100.Integration.Telrirel
                 else
                 {
                     // Otherwise the factor comes from the article master bill of material. The
-                    // lookup ignores case. A component missing from the master would give null
-                    // here.
+                    // lookup ignores case. A component missing from the master keeps its current
+                    // factor.
                     var stuecklisteItemBelnetor =
                         artikelItem.Stueckliste.Find(b => b.Element.ToLower() == stck.Artikelnummer.ToLower());
 
-                    stck.MengeFaktor = stuecklisteItemBelnetor.Menge.GetValueOrDefault();
+                    if (stuecklisteItemBelnetor != null)
+                        stck.MengeFaktor = stuecklisteItemBelnetor.Menge.GetValueOrDefault();
                 }
             }
         }
@@ -534,9 +535,13 @@ namespace belnetor.Sage100.Integration.Telrirel
                     if (firstMengeBasis.HasValue && newMenge != firstMengeBasis.Value)
                         throw new OfficeLineException(string.Format(Properties.Resources.ErrMengeFuerStuecklistenartikelX0Ungueltig, stck.Artikelnummer, stck.Parent.Artikelnummer));
                 }
-                // The key is article number plus variant handle. Add throws if the same article
-                // and variant appear twice in one level.
-                firstFaktorId.Add($"{stck.Artikelnummer}:{stck.AuspraegungsHandle}", newMenge);
+                // The key is article number plus variant handle. If the same article and variant
+                // appear twice in one level, the smaller non-zero coverage is kept.
+                var faktorKey = $"{stck.Artikelnummer}:{stck.AuspraegungsHandle}";
+                decimal faktorVorher;
+                if (!firstFaktorId.TryGetValue(faktorKey, out faktorVorher) || faktorVorher == decimal.Zero ||
+                    (newMenge != decimal.Zero && newMenge < faktorVorher))
+                    firstFaktorId[faktorKey] = newMenge;
                 firstMengeBasis = newMenge;
             }
 
@@ -559,6 +564,7 @@ namespace belnetor.Sage100.Integration.Telrirel
 
         private static void CalculateStuecklistenFaktor(decimal mengeBasisParent, BelegStuecklisteCollection stueckliste)
         {
+            if (mengeBasisParent == decimal.Zero) return;
             foreach (var stck in stueckliste)
             {
                 if (stck.MengeBasis == decimal.Zero)
@@ -709,9 +715,9 @@ namespace belnetor.Sage100.Integration.Telrirel
             belPos.Mengenart = mengeArt;
             belPos.RefreshMenge(true, 0);
 
-            // A zero base price, including a zero unit price, ends in the exception below after
-            // the quantity unit has already been changed.
-            if (preisBasis != decimal.Zero)
+            // A zero unit price stays zero under the new unit. Any other zero base price ends in
+            // the exception below after the quantity unit has already been changed.
+            if (preisBasis != decimal.Zero || belPos.Einzelpreis == decimal.Zero)
             {
                 decimal preisNeu = 0;
                 switch (mengeArt)
