@@ -55,9 +55,11 @@ namespace belnetor.Sage100.Integration.Telrirel
 			public static UserDefinedFieldCollection GetUserDefinedFields(Mandant man, Belegart belegart)
 			{
 				var className = GetClassName(belegart);
-				// An empty collection yields an empty column list and the select statement becomes
-				// invalid SQL.
+				// An empty collection would yield an empty column list and invalid SQL, so it is
+				// returned as is.
 				var udfc = man.UserDefinedFieldManager.GetUserDefinedFields(className);
+				if (!udfc.Any())
+					return udfc;
 				// Alle Spaltennamen für select-Statement vorbereiten
 				// Besonderheit Belnetor-DB: Spalten von UDF sind gemäss DB-Struktur immer lower-case!
 				var strCols = string.Join(",", udfc.Select(x => x.Name.ToLower()));
