@@ -216,8 +216,9 @@ namespace belnetor.Sage100.Integration.Telrirel.Dispostapel
                 decimal dispomenge = Mathematic.RoundToUnit(item.Menge.GetValueOrDefault(), item.MengeEKGebinde.GetValueOrDefault());
                 if (dispomenge < item.Menge)
                 {
-                    item.Menge = item.Menge + item.MengeEKGebinde;
+                    dispomenge = dispomenge + item.MengeEKGebinde.GetValueOrDefault();
                 }
+                item.Menge = dispomenge;
             }
             //und die Menge Basis nachführen.
             item.MengeBasis = calc.GetMengeBasis(item.Menge.GetValueOrDefault(), ArtikelMengenart.AK_mengeneinheit, false);
