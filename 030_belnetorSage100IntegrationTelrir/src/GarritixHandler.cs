@@ -240,14 +240,14 @@ namespace belnetor.Sage100.Integration.Telrirel
 
         /// <summary>
         /// Works only on the first position whose "IsSelected" bag entry is true. If no position is
-        /// selected, belegPos is null when IstMengeVpManuell is called on it.
+        /// selected, nothing is recalculated.
         /// </summary>
         private static void HandleVkPositionRecalcMengeByMengeVP(Renlarex.OfficeLine.Engine.Mandant man, Renlarex.OfficeLine.Wawi.BelegEngine.Beleg beleg)
         {
             var belegPos = beleg.Positionen.FirstOrDefault(p => p.Bag.ExistParameter("IsSelected") && ConversionHelper.ToBoolean(p.Bag.ShortValues["IsSelected"]));
 
             // A packaging quantity that was entered by hand is never overwritten.
-            if (belegPos.IstMengeVpManuell(man))
+            if (belegPos == null || belegPos.IstMengeVpManuell(man))
                 return;
 
             TelrirelBelegHelper.RecalcMengeByMengeVP(man, belegPos);
@@ -257,7 +257,7 @@ namespace belnetor.Sage100.Integration.Telrirel
         {
             var belegPos = beleg.Positionen.FirstOrDefault(p => p.Bag.ExistParameter("IsSelected") && ConversionHelper.ToBoolean(p.Bag.ShortValues["IsSelected"]));
 
-            if (belegPos.IstMengeVpManuell(man))
+            if (belegPos == null || belegPos.IstMengeVpManuell(man))
                 return;
 
             TelrirelBelegHelper.RecalcMengeVpByMenge(man, belegPos);
@@ -267,7 +267,7 @@ namespace belnetor.Sage100.Integration.Telrirel
         {
             var belegPos = beleg.Positionen.FirstOrDefault(p => p.Bag.ExistParameter("IsSelected") && ConversionHelper.ToBoolean(p.Bag.ShortValues["IsSelected"]));
 
-            if (belegPos.IstMengeVpManuell(man))
+            if (belegPos == null || belegPos.IstMengeVpManuell(man))
                 return;
 
             TelrirelBelegHelper.RecalcZubehoerMengeVpByMenge(man, belegPos);
