@@ -667,7 +667,7 @@ namespace belnetor.Sage100.Integration.Telrirel.Helper
                         // this line is reached.
                         blnValidateAfterSetKonto = true;
 
-                        if (ZielIstVorverkaufsbeleg && !transformBelegFlag)
+                        if (ZielIstVorverkaufsbeleg && transformBelegFlag)
                             zielbeleg.RefreshTexte(0, zielbeleg.A0AnsprechpartnerHandle);
 
                         // Stornorechnung innerhalb Schlussrechnung Schlussrechnungsstorno (Variantendruck)
@@ -1851,18 +1851,19 @@ namespace belnetor.Sage100.Integration.Telrirel.Helper
             var arrlist = new System.Collections.Generic.List<string>();
             var strGruppe = string.Empty;
 
-            string strSql = "SELECT Kto,Gruppe FROM ELBELORKontokorrent WHERE Mandant=" + mandant.Id + " AND KtoArt='D' AND Adresse=" + adressNummer;
+            string strSql = "SELECT Kto,Gruppe FROM ELBELORKontokorrent WHERE Mandant=" + mandant.Id + " AND KtoArt='D' AND Adresse=" + adressNummer + " ORDER BY Kto";
 
-            // All debtor accounts of the address are collected, and the first one is used. The
-            // group comes from the last row read.
+            // All debtor accounts of the address are collected, ordered by Kto, and the first one
+            // is used. The group comes from that same first row.
             var rd = mandant.MainDevice.GenericConnection.ExecuteReader(strSql);
 
             if (rd.HasRows)
             {    
                 while (rd.Read())
                 {
+                    if (arrlist.Count == 0)
+                        strGruppe = rd.GetString("Gruppe");
                     arrlist.Add(rd.GetString("kto"));
-                    strGruppe = rd.GetString("Gruppe");
                 }
             }
             rd.Close();
