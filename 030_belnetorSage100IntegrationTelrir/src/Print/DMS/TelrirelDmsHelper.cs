@@ -162,17 +162,17 @@ namespace belnetor.Sage100.Integration.Telrirel.Print.DMS {
           string.Format("{0}.{1}", beleg.Handle, regId),
           DocumentRegistration.CallingAction.InsertNewDocument
         );
-        // A failed registration is only logged. The loop still goes on to add the file.
+        // A failed registration is logged and its file is skipped.
         if (regResult.ResultCode != ResultInformation.Code.OK) {
           if (regResult.ResultCode == ResultInformation.Code.FAIL) logger.Error($"Dms RegisterDocument Failed");
           if (regResult.ResultCode == ResultInformation.Code.FAIL) logger.Warn($"Dms RegisterDocument Warning: {regResult.WarningCodeValue}");
           if (regResult.ResultCode == ResultInformation.Code.ERROR) logger.Error("Dms RegisterDocument ErrorCode: " + regResult.FailureCode);
           if (regResult.ResultCode == ResultInformation.Code.EXCEPTION) logger.Error("Dms RegisterDocument FailureCode: " + regResult.FailureCode + ". Exception: " + regResult.Exception.Message);
+          continue;
         }
 
-        // Adds the file through the first registration held by the archive, not through one looked
-        // up by regId.
-        var docRegistration = _archive.Archive.DocumentRegistrations[0];
+        // Adds the file through the registration looked up by regId.
+        var docRegistration = _archive.Archive.DocumentRegistrations[regId.ToString()];
         var result = docRegistration.AddDocumentToArchiv(file, DocumentRegistration.CallingAction.InsertNewDocument);
         if (result.ResultCode == ResultInformation.Code.OK) {
           var dokLinkItem = new DocumentLinkItem {
@@ -207,7 +207,7 @@ namespace belnetor.Sage100.Integration.Telrirel.Print.DMS {
         var regResult = _archive.Archive.RegisterDocument(
           regId.ToString(), dmsConfig.DmsTypeMapping.ErpDocumentType, beleg.BelegnummerFormatiert, "",
           GetDmsParameters(beleg),
-          string.Format("{0}.{1}", druckbeleg, beleg.Handle),
+          string.Format("{0}.{1}", beleg.Handle, regId),
           DocumentRegistration.CallingAction.InsertNewDocument
         );
         if (regResult.ResultCode == ResultInformation.Code.OK) {
