@@ -171,10 +171,10 @@ public static class TelrirelVorgangData
         var source = erfassungsart.Equals(Erfassungsart.Einkauf) ? "KHKEKBelegePositionen" : "KHKVKBelegePositionen";
         var dispotyp = erfassungsart.Equals(Erfassungsart.Einkauf) ? DispositionsTyp.Bestelldisposition : DispositionsTyp.Reservierung;
 
-        // Dapper expands "in @vorPosIds" into one parameter per id. The delete subquery does not
+        // Dapper expands "in @vorPosIds" into one parameter per id. The delete and its subquery
         // filter by Mandant.
         var _sql = $"update {src} set GGErfuellt = -1 where Mandant = @manId and VorPosID in @vorPosIds;" +
-                   $" delete from ELBELORDispoArtikel where BelPosID in (select BelPosID from {source} where VorPosId in @vorPosIds) and Type = {(short) dispotyp}";
+                   $" delete from ELBELORDispoArtikel where Mandant = @manId and BelPosID in (select BelPosID from {source} where Mandant = @manId and VorPosId in @vorPosIds) and Type = {(short) dispotyp}";
 
         var prArgs = new
         {
@@ -217,17 +217,18 @@ public static class TelrirelVorgangData
         if (string.IsNullOrWhiteSpace(kennzeichen)) return false;
             
         // True when any invoice of the process uses an absolute discount in one of the three
-        // discount slots. The ignoreBelId argument takes no part in the query.
+        // discount slots. The document given by ignoreBelId is excluded.
         var sql = $" select 1 from {source} b with (readuncommitted) " +
                   $" inner join {belegSource} ba with(readuncommitted) " +
                   $"    on b.Belegkennzeichen = ba.Kennzeichen " +
-                  $" where b.Mandant = @manId and b.VorId = @vorId and ba.Kennzeichen in (@kennzeichen) and (b.RabattAbsolut1 = -1 or b.RabattAbsolut2 = -1 or b.RabattAbsolut3 = -1)";
+                  $" where b.Mandant = @manId and b.VorId = @vorId and b.BelID <> @ignoreBelId and ba.Kennzeichen in (@kennzeichen) and (b.RabattAbsolut1 = -1 or b.RabattAbsolut2 = -1 or b.RabattAbsolut3 = -1)";
 
         var prArgs = new
         {
             manId = man.Id,
             vorId,
-            kennzeichen
+            kennzeichen,
+            ignoreBelId
         };
 
         return GenericDeviceDapper.ExecuteScalar<bool>((GenericDevice) man.MainDevice, sql, prArgs);
