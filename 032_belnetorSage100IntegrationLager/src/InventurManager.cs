@@ -92,7 +92,7 @@ namespace belnetor.Sage100.Integration.Lager {
             // Filters the whole cache, so lines added to it earlier through GetPosition for this
             // list and bin are returned as well.
             var results = InventurPositionen.Values.Where(
-                i => i.Mandant == man.Id && i.ZaehllisteID == zaehllisteId && i.PlatzID == platzId).ToList();
+                i => i != null && i.Mandant == man.Id && i.ZaehllisteID == zaehllisteId && i.PlatzID == platzId).ToList();
             return results?.Any() ?? false ? results : new List<IVBelegePositionenItem>();
         }
 
@@ -102,7 +102,7 @@ namespace belnetor.Sage100.Integration.Lager {
             // exists in the database.
             var result =
                 InventurPositionen.Values.FirstOrDefault(
-                    i => i.Mandant == man.Id && i.ZaehllisteID == zaehllisteId && i.Position == position);
+                    i => i != null && i.Mandant == man.Id && i.ZaehllisteID == zaehllisteId && i.Position == position);
             return result == null || result.ZaehllisteID == 0 ? null : result;
         }
 
@@ -111,8 +111,7 @@ namespace belnetor.Sage100.Integration.Lager {
             bool editFlag = false)
         {
             var key = GetKeyForPosition(zaehllisteId, artikelnummer, auspraegungId, platzId);
-            // A cache hit is returned even when the cached value is null from an earlier lookup
-            // that found nothing.
+            // A cache hit is returned as it is; lookups that found nothing are not cached.
             if (InventurPositionen.ContainsKey(key))
             {
                 return InventurPositionen[key];
@@ -142,10 +141,11 @@ namespace belnetor.Sage100.Integration.Lager {
                 result = InventurProvider.GetBelegPosition(man, zaehllisteId, artikelnummer, auspraegungId, platzId);
             }
 
-            // A null result is cached too, so a later call with createIfNotExists for the same key
-            // returns null without trying to create the line; Add would also throw on a duplicate
+            // A null result is not cached, so a later call with createIfNotExists for the same key
+            // can still create the line; Add would also throw on a duplicate
             // key.
-            InventurPositionen.Add(key, result);
+            if (result != null)
+                InventurPositionen.Add(key, result);
 
             return result;
         }
