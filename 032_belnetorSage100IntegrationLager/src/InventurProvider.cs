@@ -97,7 +97,7 @@ namespace belnetor.Sage100.Integration.Lager {
             // Takes article and variant pairs from lines of every count list for this bin, not
             // just the given list.
             const string sql =
-                "select distinct Artikelnummer, AuspraegungId from KHKIVBelegePositionen with (readuncommitted) where Mandant = @Mandant and PlatzId = @PlatzId";
+                "select distinct Artikelnummer, AuspraegungId from KHKIVBelegePositionen with (readuncommitted) where Mandant = @Mandant and PlatzId = @PlatzId and Artikelnummer <> 'EMPTY'";
             var result = man.MainDevice.Query<ArtikelKey>(sql, new { Mandant = man.Id, PlatzId = platzId });
             foreach (var item in result)
             {
