@@ -146,7 +146,7 @@ namespace belnetor.Sage100.Integration.Lager
 			if (lager != null) return;
 
 			lager = man.MainDevice.Entities.Lagerorte.Create(man.Id, lieferant);
-			lager.Bezeichnung = matchcode.Length <= 40 ? matchcode : matchcode.Substring(0, 39);
+			lager.Bezeichnung = matchcode.Length <= 40 ? matchcode : matchcode.Substring(0, 40);
 			lager.Lagertechnik = "LTD0ST";
 			lager.IstDispoLager = false;
 			lager.IstFremdlager = true;
@@ -184,7 +184,7 @@ namespace belnetor.Sage100.Integration.Lager
 			lagerplatz.Lagerkennung = lagerkennung;
 			// This "Lager;0;0;0" form is what GetLagerSqlQuery splits back into dimensions.
 			lagerplatz.Kurzbezeichnung = lagerkennung + ";0;0;0";
-			lagerplatz.Platzbezeichnung = lagerbezeichnung.Length <= 110 ? lagerbezeichnung : lagerbezeichnung.Substring(0, 109);
+			lagerplatz.Platzbezeichnung = lagerbezeichnung.Length <= 110 ? lagerbezeichnung : lagerbezeichnung.Substring(0, 110);
 			lagerplatz.Dimension1 = 0;
 			lagerplatz.Dimension2 = 0;
 			lagerplatz.Dimension3 = 0;
@@ -339,19 +339,19 @@ namespace belnetor.Sage100.Integration.Lager
 					kurzbezeichnungBisInt = (dim1Int * 1000000) + (dim2Int * 1000) + dim3Int;
 				}
 
-				// Only the exact empty string counts as no bound here, unlike the whitespace check
-				// above; the dimension expression is only needed once at least one bound is set.
-				if (kurzbezeichnungVon == "" & kurzbezeichnungBis == "") sql = sql ?? "";
+				// Empty, null or whitespace counts as no bound here, as in the checks above; the
+				// dimension expression is only needed once at least one bound is set.
+				if (string.IsNullOrWhiteSpace(kurzbezeichnungVon) & string.IsNullOrWhiteSpace(kurzbezeichnungBis)) sql = sql ?? "";
 				else dim = string.Format(CultureInfo.InvariantCulture, "((lp.Dimension1 * 1000000) + (lp.Dimension2 * 1000) + lp.Dimension3)");
-				if (kurzbezeichnungVon == "" && kurzbezeichnungBis != "")
+				if (string.IsNullOrWhiteSpace(kurzbezeichnungVon) && !string.IsNullOrWhiteSpace(kurzbezeichnungBis))
 				{
 					sql += string.Format(CultureInfo.InvariantCulture, " and ({0} <= {1})", dim, kurzbezeichnungBisInt);
 				}
-				else if (kurzbezeichnungVon != "" && kurzbezeichnungBis == "")
+				else if (!string.IsNullOrWhiteSpace(kurzbezeichnungVon) && string.IsNullOrWhiteSpace(kurzbezeichnungBis))
 				{
 					sql += string.Format(CultureInfo.InvariantCulture, " and ({0} >= {1})", dim, kurzbezeichnungVonInt);
 				}
-				else if (kurzbezeichnungVon != "" && kurzbezeichnungBis != "")
+				else if (!string.IsNullOrWhiteSpace(kurzbezeichnungVon) && !string.IsNullOrWhiteSpace(kurzbezeichnungBis))
 				{
 					// Both bounds are inclusive.
 					sql += string.Format(CultureInfo.InvariantCulture, " and ({0} >= {1} AND {0} <= {2})", dim, kurzbezeichnungVonInt, kurzbezeichnungBisInt);
