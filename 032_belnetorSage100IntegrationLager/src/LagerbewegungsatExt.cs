@@ -81,8 +81,10 @@ namespace belnetor.Sage100.Integration.Lager
                 UserDefinedFieldCollection result = man.UserDefinedFieldManager.GetUserDefinedFields(className);
 
                 // Column names are the lower-cased field names and the key is quoted by
-                // ToSqlString. If no fields are defined the select list is empty and the statement
-                // fails.
+                // ToSqlString. If no fields are defined the empty collection is returned without a
+                // query.
+                if (!result.Any())
+                    return result;
                 string selectSql = "select " + string.Join(",", result.Select(x => x.Name.ToLower())) + " from " + GetTableName() + " where Bewegungsart = " + lagerbewegungsart.Bewegungsart.ToSqlString();
                 using (IGenericReader reader = man.MainDevice.GenericConnection.ExecuteReader(selectSql.ToString()))
                 {
