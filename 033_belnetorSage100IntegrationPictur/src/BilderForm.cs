@@ -21,6 +21,8 @@ namespace belnetor.Sage100.Integration.Picture.Forms
 
         private IContainer components = null;
 
+        private readonly List<Image> gridImages = new List<Image>();
+
         public BilderForm()
         {
             InitializeComponent();
@@ -98,6 +100,7 @@ namespace belnetor.Sage100.Integration.Picture.Forms
             {
                 MemoryStream ms = new MemoryStream(item.Picture);
                 Image img = Image.FromStream(ms);
+                gridImages.Add(img);
                 BilderGrid.Rows.Add(img);
             }
         }
@@ -153,6 +156,14 @@ namespace belnetor.Sage100.Integration.Picture.Forms
                 components.Dispose();
             }
             base.Dispose(disposing);
+            if (disposing)
+            {
+                foreach (Image image in gridImages)
+                {
+                    image.Dispose();
+                }
+                gridImages.Clear();
+            }
         }
 
         /// <summary>
