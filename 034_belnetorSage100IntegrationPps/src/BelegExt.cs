@@ -96,13 +96,14 @@ namespace belnetor.Sage100.Integration.Pps
 
         public static ArtikelVariantItem ArtikelVariant(this Beleg beleg, Mandant man)
         {
-            // A cached variant is returned as is, without checking it against the current
-            // AuspraegungsHandle.
+            // A cached variant is returned only while it matches the current AuspraegungsHandle
+            // and the cached article matches the document's article number.
             var artikelVariantItem = beleg.GarritixProperties.ExistParameter("belnetorArtikelVariantItem")
                 ? beleg.GarritixProperties.ObjectValues["belnetorArtikelVariantItem"] as ArtikelVariantItem
                 : null;
 
-            if (artikelVariantItem != null)
+            if (artikelVariantItem != null && artikelVariantItem.AuspraegungID == beleg.AuspraegungsHandle
+                && (beleg.GarritixProperties.ObjectValues["belnetorArtikelItem"] as ArtikelItem)?.Artikelnummer == beleg.Artikelnummer)
                 return artikelVariantItem;
 
             var artikelItem = beleg.ArtikelItem(man);
