@@ -205,6 +205,7 @@ namespace belnetor.Sage100.Integration.Pps
                     // MitUnterbaugruppenFertigmelden is copied too, so the clone also descends
                     // into its own sub-assemblies.
                     var gesamtFm = Clone();
+                    gesamtFm.Rueckmeldungen = new List<Rueckmeldung>();
                     // A quantity of 0 here still lets the clone derive one from its own
                     // USER_IstMengeGesamtFM.
                     var mengeUnterbaugruppe = GetMengeUnterbaugruppe(FaBeleg, unterbaugruppe, IstMenge);
