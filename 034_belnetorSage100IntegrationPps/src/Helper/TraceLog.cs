@@ -37,6 +37,9 @@ namespace belnetor.Sage100.Integration.Pps.Helper
 
                 lock (LockObject)
                 {
+                    if (_logger is not null)
+                        return _logger;
+
                     // NLog is configured here, before the first logger is requested, so that the
                     // logger is created with the add-on's configuration.
                     Logging.Bootstrap.BoostrapLogger();
