@@ -514,7 +514,7 @@ public static class RueckmeldungProvider
 			rueckmeldung.MengeGut = gesamtFm.IstMenge;
 			break;
 		}
-		rueckmeldung.Menge = gesamtFm.IstMenge;
+		rueckmeldung.Menge = rueckmeldung.MengeGut;
 		rueckmeldung.MengeGut = rueckmeldung.Menge;
 		rueckmeldung.Lagerplaetze = gesamtFm.Lagerplaetze;
 		rueckmeldung.SetFaBeleg(gesamtFm.FaBeleg);
@@ -692,7 +692,7 @@ public static class RueckmeldungProvider
 				rueckmeldung2.Mitarbeiternummer = gesamtFm.MitarbeiternummerArbeitsgang;
 			}
 			rueckmeldung2.MitPausenabzug = false;
-			if (rueckmeldung2.Menge == 0m && Math.Abs((rueckmeldung2.DatumZeitEnde - rueckmeldung2.DatumZeitStart).TotalSeconds) < 0.0)
+			if (rueckmeldung2.Menge == 0m && Math.Abs((rueckmeldung2.DatumZeitEnde - rueckmeldung2.DatumZeitStart).TotalSeconds) <= 0.0)
 			{
 				continue;
 			}
@@ -899,7 +899,7 @@ public static class RueckmeldungProvider
 		rueckmeldung.Artikelnummer = belegPosition.RessourceNummer;
 		rueckmeldung.IstRuesten = false;
 		rueckmeldung.Mitarbeiternummer = gesamtFm.Mitarbeiternummer;
-		// Subcontracting ends its position unless it is the first AP, FF or AG position of the
+		// Subcontracting ends its position unless it is the last AP, FF or AG position of the
 		// order. For that position it ends only when the whole order is being ended.
 		rueckmeldung.IstEnde = rueckmeldung.BelegPositionsHandle != BelegPositionIdLastGet(gesamtFm.FaBeleg) || gesamtFm.Config.MitFertigungsauftragBeenden;
 		rueckmeldung.DatumZeitStart = gesamtFm.Config.DatumGesamtfertigmeldung.Date;
@@ -988,7 +988,7 @@ public static class RueckmeldungProvider
 	}
 
 	/// <summary>
-	/// Returns the first AP, FF or AG position in Position order. If none exists, it returns the
+	/// Returns the last AP, FF or AG position in Position order. If none exists, it returns the
 	/// highest position. It returns 0 when the order has no positions.
 	/// </summary>
 	private static int BelegPositionIdLastGet(Beleg faBeleg)
@@ -997,7 +997,7 @@ public static class RueckmeldungProvider
 		{
 			return 0;
 		}
-		foreach (BelegPosition item in faBeleg.Positionen.OrderBy((BelegPosition p) => p.Position))
+		foreach (BelegPosition item in faBeleg.Positionen.OrderByDescending((BelegPosition p) => p.Position))
 		{
 			if (item.RessourceTyp == "AP")
 			{
