@@ -74,8 +74,8 @@ namespace belnetor.Sage100.Integration.Pps
 		}
 
 		/// <summary>
-		/// Removes the rows for this feedback id across all batches before writing, so only the row
-		/// for the current batch remains.
+		/// Removes the row for this feedback id and the current batch before writing; rows of other
+		/// batches are kept.
 		/// </summary>
 		public static void Save(Mandant man, Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung rm)
 		{
@@ -86,7 +86,7 @@ namespace belnetor.Sage100.Integration.Pps
 			userrm.Mandant = man.Id;
 			userrm.BatchID = rm.BatchHandle;
 
-			Delete(man, rm.RueckmeldungsHandle, null);
+			Delete(man, rm.RueckmeldungsHandle, rm.BatchHandle);
 
 			var sqlIns = SqlBuilder.GetSqlSaveString<RueckmeldungUserFieldsItem>(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), UserFieldsTableName, "Mandant = @Mandant and RueckmeldungId = @RueckmeldungId and BatchId = @BatchId");
 
