@@ -51,7 +51,7 @@ namespace belnetor.Sage100.Integration.Print
             // standard process comes first.
             string quest = @"select d.TAN, @Mandant AS Mandant, @Typ AS Typ, d.Bezeichnung, d.Variante 
 from ELBELORDruckprozesse2 d WITH (ReadUnCommitted) inner join ELBELORDruckprozesseBelegarten2 db  WITH (ReadUnCommitted) on d.TAN = db.DruckprozessTAN 
-where d.Mandant in (@Mandant, 0) and d.Typ = @Typ and db.Belegkennzeichen = @Belegkennzeichen and ISNULL(db.istStandard, 0) <> 0 and ISNULL(d.Variante, '*') IN ('*', @Druckvariante) order by Mandant desc, Variante desc";
+where d.Mandant in (@Mandant, 0) and d.Typ = @Typ and db.Belegkennzeichen = @Belegkennzeichen and ISNULL(db.istStandard, 0) <> 0 and ISNULL(d.Variante, '*') IN ('*', @Druckvariante) order by d.Mandant desc, d.Variante desc";
             var result = man.MainDevice.QueryFirstOrDefault<DruckProcess>(quest, new
             {
                 Mandant = man.Id,
