@@ -96,13 +96,14 @@ namespace belnetor.Sage100.Integration.Rahmenvertrag
 
         /// <summary>
         /// Replaces the contract placeholders in a text. Null or blank text is returned unchanged.
-        /// The belegnummer argument is not used by any replacement.
+        /// The belegnummer argument replaces the document number placeholder.
         /// </summary>
         public static string SynchRahmenVertragText(string text, string belegnummer, RahmenvertragItem item)
         {
             if (string.IsNullOrWhiteSpace(text)) return text;
 
             text = text.Replace(TXT_PH_RavRavId, item.Id.ToString());
+            text = text.Replace(TXT_PH_RavBelegNr, belegnummer);
             text = text.Replace(TXT_PH_RavVertNrExtern, item.VertragsnummerExtern);
             text = text.Replace(TXT_PH_RavBez1, item.Bezeichnung1);
             text = text.Replace(TXT_PH_RavBez2, item.Bezeichnung2);
