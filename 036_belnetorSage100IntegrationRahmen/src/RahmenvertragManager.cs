@@ -323,7 +323,7 @@ namespace belnetor.Sage100.Integration.Rahmenvertrag
                         items.Add(new RahmenPosRefItem() { RahmenId = rv.Id, MengeBasis = mengeBasisRequired, Rahmenvertrag = rv });
                         return items;
                     }
-                    else
+                    else if (rvAmountAvailable > 0)
                     {
                         // get the main rv's remainig amount (not used), update the required menge, and proceed with the next RV if required
                         items.Add(new RahmenPosRefItem() { RahmenId = rv.Id, MengeBasis = rvAmountAvailable, Rahmenvertrag = rv });
