@@ -348,9 +348,11 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             // matching unrelated rows.
             if (belId == 0 && belPosId == 0) return;
 
-            // BelPosId is always part of the condition, so a 0 matches only rows stored with
-            // position 0, not all positions.
-            string clause = @"Mandant = @Mandant AND Type = @Type AND BelId = @BelId AND BelPosId = @BelPosId"; ;
+            // BelPosId is part of the condition only when set, so a 0 matches all positions of
+            // the document.
+            string clause = @"Mandant = @Mandant AND Type = @Type AND BelId = @BelId"; ;
+            if (belPosId > 0)
+                clause += " AND BelPosId = @BelPosId";
             if (belPosStId > 0)
                 clause += " AND BelPosStId = @BelPosStId";
 
