@@ -208,13 +208,13 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             ReservierungenList reservUsed = ReservierungData.GetList(man, DispositionsTyp.PpsRueckmeldung, rm.BelegHandle, rm.BelegPositionsHandle);
             availableReservierungen.ForEach(res =>
             {
-                // Only the first used reservation per batch is subtracted, and Charge is compared
+                // All used reservations per batch are subtracted, and Charge is compared
                 // exactly. The change is made in the loaded list, so batches with nothing left
                 // drop out below.
                 Reservierung resUsed = reservUsed.Find(r => r.Charge == res.Charge);
                 if (resUsed != null)
                 {
-                    res.MengeBasis = res.MengeBasis - resUsed.MengeBasis;
+                    res.MengeBasis = res.MengeBasis - reservUsed.Where(r => r.Charge == res.Charge).Sum(r => r.MengeBasis ?? 0);
                 }
             });
 
