@@ -834,7 +834,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
 
         /// <summary>
         /// Recurses into nested BOMs. Unlike the line version, it always builds a fresh list, and
-        /// an empty info list ends the whole loop instead of skipping one component.
+        /// an empty info list skips that component.
         /// </summary>
         private static void FillFromIsStcklisten(Mandant man, BelegStuecklisteCollection stckn)
         {
@@ -851,7 +851,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
 
                     if (resInfoList.Count == 0)
                     {
-                        return;
+                        continue;
                     }
 
                     var chgEintrColl = stck.Lagerplatz.ChargenFlat();
