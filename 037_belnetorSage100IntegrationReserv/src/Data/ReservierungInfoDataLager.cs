@@ -132,8 +132,8 @@ public static class ReservierungInfoDataLager
 
         // Verfügbar der Auspägung insgesamt
         var sumReservable = reservationInfos.Sum(r => r.ReservableBestand);
-        // When nothing is reservable the booking is allowed, so only a positive sum can block it.
-        if (sumReservable == 0) return true;
+        // When there is no reservation info the booking is allowed, as in the batch check.
+        if (!reservationInfos.Any()) return true;
 
         // Example: 10 reservable and a booking of 12 gives the error; a booking of 10 passes.
         if (lagerbuchung.MengeLager > sumReservable)
