@@ -164,9 +164,9 @@ public static class ReservierungInfoDataPps
             }
 
             res.MengeLager = ri.Reserve;
-            // The base quantity is converted from the shipping-unit amount through the article's
+            // The base quantity is converted from the stock-unit amount through the article's
             // unit calculation.
-            res.MengeBasis = new MengenCalculator(item).GetMengeBasis(ri.Reserve, ArtikelMengenart.Versand);
+            res.MengeBasis = new MengenCalculator(item).GetMengeBasis(ri.Reserve, ArtikelMengenart.Lager);
             res.PlatzID = ri.PlatzID;
             res.ReservierungsId = ri.ReservierungsId;
             res.ErfassungsKey = ri.ErfassungsKey;
