@@ -26,12 +26,13 @@ public static class ReservierungProtokollData
             return _insertStatementNew;
 
         var reservierung = new ReservierungProtokoll(man);
-        _insertStatementNew = SqlBuilder.GetSqlInsertString(reservierung, TableName, null, ReadonlyProperties, false);
+        var statement = SqlBuilder.GetSqlInsertString(reservierung, TableName, null, ReadonlyProperties, false);
         // Returns the new identity in the same round trip so Insert can set the id.
-        _insertStatementNew += "; SELECT SCOPE_IDENTITY();";
+        statement += "; SELECT SCOPE_IDENTITY();";
 
         _userFieldCount ??= reservierung.UserDefinedFields.Count;
-        return _insertStatementNew;
+        _insertStatementNew = statement;
+        return statement;
     }
 
     internal static void Insert(Mandant man, ReservierungProtokoll reservierungProtokoll)
