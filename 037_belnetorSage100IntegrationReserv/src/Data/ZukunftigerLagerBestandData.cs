@@ -226,6 +226,8 @@ and b.Mandant = @Mandant";
             // again with the earliest reservations.
             foreach (var lagerPos in belPos.Lagerplatz)
             {
+                if (lagerPos.ChargenCollection == null)
+                    continue;
                 foreach (var chargenEintrag in lagerPos.ChargenCollection)
                 {
                     UpdateReservierungen(man, belPos.Artikelnummer, belPos.AuspraegungsHandle, reservierungen, chargenEintrag.Charge, chargenEintrag.Menge);
@@ -265,6 +267,8 @@ and b.Mandant = @Mandant";
 
             foreach (var lagerPos in rm.Lagerplaetze)
             {
+                if (lagerPos.ChargenCollection == null)
+                    continue;
                 foreach (var chargenEintrag in lagerPos.ChargenCollection)
                 {
                     UpdateReservierungen(man, rm.Artikelnummer, rm.AuspraegungsHandle, reservierungen, chargenEintrag.Charge, chargenEintrag.Menge);
