@@ -165,9 +165,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         private static bool ValidateReservierungen(Mandant man, BelegPosition pos, ReservierungWirkung wirkung, DispositionsTyp dispoTyp)
         {
             // Dienstleistungen und Deaktivierte Positionen nicht prüfen
-            if (pos.Positionstyp != Positionstyp.Artikel &&
-                pos.Positionstyp != Positionstyp.Lohn &&
-                !pos.HatLagerfuehrung)
+            if ((pos.Positionstyp != Positionstyp.Artikel &&
+                pos.Positionstyp != Positionstyp.Lohn) ||
+                (!pos.HatLagerfuehrung && pos.Stuecklistentyp != Stuecklistentyp.Auflosung))
                 return true;
 
             // 4 Reservierungen der Position
