@@ -736,8 +736,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         }
 
         /// <summary>
-        /// Clears this element, then descends two levels at a time into the children's child
-        /// collections.
+        /// Clears this element, then descends into each of its child elements.
         /// </summary>
         public static void ResetReservierungenInfoAbf(BelegStueckliste stueck)
         {
@@ -748,7 +747,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
             {
                 foreach (var i in stueck.Stuecklisten)
                 {
-                    ResetReservierungenInfoAbf(i.Stuecklisten);
+                    ResetReservierungenInfoAbf(i);
                 }
             }
         }
@@ -838,16 +837,16 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
                         //vorhandene
                         var reservierungInfo = GetReservierungenInfoAbf(pos);
                         //oder daten-manager
-                        var reservierungDaten = ReservierungInfoDataAbf.Get(man, pos, false);
-                        chargenText = GetAnzeigeChargenFormatted(man, pos.Artikelnummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungInfo);
+                        var reservierungDaten = reservierungInfo ?? ReservierungInfoDataAbf.Get(man, pos, false);
+                        chargenText = GetAnzeigeChargenFormatted(man, pos.Artikelnummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungDaten);
                     }
                     else
                     {
                         //vorhandene
                         var reservierungen = GetReservierungenAbf(pos, false);
                         //oder daten-manager
-                        var reservierungDaten = ReservierungDataAbf.GetAbf(man, pos);
-                        chargenText = GetAnzeigeChargenFormatted(man, pos.Artikelnummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungen);
+                        var reservierungDaten = reservierungen ?? ReservierungDataAbf.GetAbf(man, pos);
+                        chargenText = GetAnzeigeChargenFormatted(man, pos.Artikelnummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungDaten);
                     }
                 }
                 else
@@ -983,16 +982,16 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
                     //vorhandene
                     var reservierungInfo = GetReservierungenInfoPps(pos);
                     //oder daten-manager
-                    var reservierungDaten = ReservierungInfoDataPps.Get(man, faBeleg, pos);
-                    chargenText = GetAnzeigeChargenFormatted(man, pos.RessourceNummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungInfo);
+                    var reservierungDaten = reservierungInfo ?? ReservierungInfoDataPps.Get(man, faBeleg, pos);
+                    chargenText = GetAnzeigeChargenFormatted(man, pos.RessourceNummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungDaten);
                 }
                 else
                 {
                     //vorhandene
                     var reservierungen = GetReservierungenPps(pos, false);
                     //oder daten-manager
-                    var reservierungDaten = ReservierungDataPpsFa.Get(man, pos);
-                    chargenText = GetAnzeigeChargenFormatted(man, pos.RessourceNummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungen);
+                    var reservierungDaten = reservierungen ?? ReservierungDataPpsFa.Get(man, pos);
+                    chargenText = GetAnzeigeChargenFormatted(man, pos.RessourceNummer, pos.AuspraegungsHandle, false, chargentextAnzeigen, reservierungDaten);
                 }
 
                 if (!string.IsNullOrWhiteSpace(chargenText))
