@@ -117,7 +117,7 @@ public class Reservierung : UserDefinedFieldEntityBase
     public List<Reservierung> ReplaceCharge(ChargePositionItem charge, Mandant man)
     {
         var res = this.Clone();
-        string sqlReplace = "SELECT * FROM abaReservierungen where Mandant =@Mandant and BelPosID = @BelPosId and BelID =@BelId and VorPosID = @VorPosId and Charge = @Charge and ReservierungWirkung = 1 and IstGeloescht = 0 and IstTemporaer =0";
+        string sqlReplace = "SELECT * FROM abaReservierungen where Mandant =@Mandant and (BelPosID = @BelPosId or (BelPosID is null and @BelPosId is null)) and (BelID =@BelId or (BelID is null and @BelId is null)) and (VorPosID = @VorPosId or (VorPosID is null and @VorPosId is null)) and Charge = @Charge and ReservierungWirkung = 1 and IstGeloescht = 0 and IstTemporaer =0";
         var param = new { Mandant = man.Id, res.BelPosId, res.BelId, res.VorPosId, charge.Charge };
         var resRepl = man.MainDevice.QueryFirstOrDefault<Reservierung>(sqlReplace, param);
 
