@@ -75,8 +75,12 @@ namespace belnetor.Sage100.Pps.Fremdfertigung.Builders
                 return false;
 
             // The document code must appear, case-insensitively, in the configured list of
-            // ordering codes. An empty document code matches any list.
-            if (!BelegKennzeichenBestellend.ToLower().Contains(Beleg.Kennzeichen.ToLower()))
+            // ordering codes. An empty or missing document code matches no list.
+            if (string.IsNullOrWhiteSpace(Beleg.Kennzeichen))
+                return false;
+            if (!new string((BelegKennzeichenBestellend ?? string.Empty).Select(c => char.IsLetterOrDigit(c) ? c : ' ').ToArray())
+                    .Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)
+                    .Any(k => string.Equals(k, Beleg.Kennzeichen.Trim(), StringComparison.OrdinalIgnoreCase)))
                 return false;
 
             if (!Validate())
@@ -138,7 +142,11 @@ namespace belnetor.Sage100.Pps.Fremdfertigung.Builders
                 faBeleg.Einlasten();
 
             // Saved a second time so the loading result is persisted.
-            faBeleg.Save();
+            if (!faBeleg.Save())
+            {
+                faBeleg.Errors.CopyTo(Errors);
+                return;
+            }
 
             belPos.Langtext = string.Format("Fertigungsauftrag: {0}", faBeleg.BelegHandle);
             AddVerursacherEk(faBeleg, belPos);
