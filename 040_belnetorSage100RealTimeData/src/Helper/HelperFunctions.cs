@@ -170,7 +170,7 @@ namespace belnetor.Sage100.RealTimeData.Helper
             }
 
             // default/else
-            return Expression.Constant(null, type);
+            return Expression.Constant(null, typeof(object));
         }
 
         private static readonly ConcurrentDictionary<PropertyInfo, Func<object, object>> _cache = new ConcurrentDictionary<PropertyInfo, Func<object, object>>();
