@@ -114,8 +114,8 @@ namespace belnetor.Sage100.RealTimeData.Helper
             if (errors == null) errors = new ApplicationStateInfo();
             if (infoMessageList == null) infoMessageList = new List<string>();
 
-            // Unlike AppendErrorsToResponse, errors are added here with Warning severity, while
-            // the status is still set to Error.
+            // Like AppendErrorsToResponse, errors are added here with Error severity, and
+            // the status is set to Error.
             if (errors.NumberOfErrors > 0)
             {
                 var responseInfo = $"{errors.Count} Fehlermeldungen vorhanden.";
@@ -123,7 +123,7 @@ namespace belnetor.Sage100.RealTimeData.Helper
 
                 result.Messages.Add(new DataActionResultMessage
                 {
-                    Severity = DataActionResultMessageSeverity.Warning,
+                    Severity = DataActionResultMessageSeverity.Error,
                     Message = responseInfo,
                     MessageCode = "SERVERERROR",
                     Detail = errors.GetDescriptionSummary(),
