@@ -280,7 +280,7 @@ namespace belnetor.Sage100.RealTimeData.Makros
                                 parameters.SetParameter(par.KeyValue, ConversionHelper.ToString((object)dynParameters.Get<DateTime>("@" + name), false));
                                 break;
                             case Renlarex.Shared.RealTimeData.Common.Enumerations.DataTypeSimple.Bool:
-                                if (dynParameters.Get<bool>("@" + name))
+                                if (Convert.ToInt32(dynParameters.Get<object>("@" + name)) != 0)
                                     parameters.SetParameter(par.KeyValue, "TRUE");
                                 else
                                     parameters.SetParameter(par.KeyValue, "FALSE");
