@@ -243,12 +243,12 @@ namespace belnetor.Sage100.RealTimeData
                 return int.TryParse(s, out var i) ? (result = i) != null : false;
 
             if (t == typeof(decimal))
-                return decimal.TryParse(s, System.Globalization.NumberStyles.Any,
+                return decimal.TryParse(Convert.ToString(input, System.Globalization.CultureInfo.InvariantCulture), System.Globalization.NumberStyles.Any,
                                         System.Globalization.CultureInfo.InvariantCulture, out var d)
                        ? (result = d) != null : false;
 
             if (t == typeof(double))
-                return double.TryParse(s, System.Globalization.NumberStyles.Any,
+                return double.TryParse(Convert.ToString(input, System.Globalization.CultureInfo.InvariantCulture), System.Globalization.NumberStyles.Any,
                                        System.Globalization.CultureInfo.InvariantCulture, out var dbl)
                        ? (result = dbl) != null : false;
 
