@@ -40,9 +40,8 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.Macros
                 if (erfassungsart != null && !string.IsNullOrWhiteSpace(erfassungsart.Value))
                     ea = (Erfassungsart)erfassungsart.GetInt32();
 
-                // belegkennzeichnung.Value is read even when the marker parameter is missing, so a
-                // call with only _Erfassungsart fails here and ends in the cancel branch.
-                ReservierungErfassungModus erfassungModus = ReservierungDataAbf.GetErfassungModus(Mandant, ea, belegkennzeichnung.Value);
+                // If the marker parameter is missing, an empty marker is passed on.
+                ReservierungErfassungModus erfassungModus = ReservierungDataAbf.GetErfassungModus(Mandant, ea, belegkennzeichnung != null ? belegkennzeichnung.Value : string.Empty);
 
                 // Written back as short, so the caller gets the mode as its numeric value.
                 parameters.SetParameter("_ReservierungErfassungModus", (short)erfassungModus);
