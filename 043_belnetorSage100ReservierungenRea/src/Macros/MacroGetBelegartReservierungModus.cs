@@ -66,10 +66,8 @@ namespace belnetor.Sage100.Reservierungen.RealTimeData.Macros
                     erfassungsart = (Erfassungsart)pErfassungsart.GetInt32();
 
 
-                // All three '.Value' accesses here dereference their parameter directly, so any of
-                // them that is absent at this point ends in the catch block with the exception
-                // message as cancel text.
-                var retVal = ReservierungDataAbf.BelegartMitReservierung(Mandant, pBelegKennzeichen.Value, pKonto.Value, pArtikelnummer.Value, erfassungsart);
+                // Any of the three parameters that is absent at this point is passed on as null.
+                var retVal = ReservierungDataAbf.BelegartMitReservierung(Mandant, pBelegKennzeichen != null ? pBelegKennzeichen.Value : null, pKonto != null ? pKonto.Value : null, pArtikelnummer != null ? pArtikelnummer.Value : null, erfassungsart);
 
                 NamedParameters outputParameters = new NamedParameters();
                 // The bool result is handed back as its ToString text ("True"/"False"), typed as
