@@ -98,7 +98,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
             _mandant = mandant;
             // Random id that keys this run's article selection rows, so parallel exports of the
             // same Mandant use separate filter rows.
-            _connId = new Random().Next();
+            _connId = Guid.NewGuid().GetHashCode() & int.MaxValue;
             _context = context;
             _errors = new ApplicationStateInfo();
             _xmlExport = new XmlExportItem();
@@ -107,7 +107,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
         public AbsatzExportManager(Mandant mandant, ApplicationContext context, string filename)
         {
             _mandant = mandant;
-            _connId = new Random().Next();
+            _connId = Guid.NewGuid().GetHashCode() & int.MaxValue;
             _context = context;
             _errors = new ApplicationStateInfo();
             _xmlExport = new XmlExportItem();
