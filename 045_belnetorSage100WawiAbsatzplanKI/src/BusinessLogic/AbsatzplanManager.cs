@@ -180,10 +180,9 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 			Boolean validateSuccess = false;
 			try
 			{
-				// Passes unless the start is after the end. A start equal to the end is accepted,
-				// and so is a missing date on either side, because a lifted comparison with null
-				// yields false.
-				validateSuccess = (_tabsatzplanImportItem.Planstart > _tabsatzplanImportItem.Planende) ?false:true;
+				// Passes when both dates are set and the start is not after the end. A start equal
+				// to the end is accepted, while a missing date on either side fails.
+				validateSuccess = (!_tabsatzplanImportItem.Planstart.HasValue || !_tabsatzplanImportItem.Planende.HasValue || _tabsatzplanImportItem.Planstart > _tabsatzplanImportItem.Planende) ?false:true;
 
 			}
 			catch (Exception ex)
