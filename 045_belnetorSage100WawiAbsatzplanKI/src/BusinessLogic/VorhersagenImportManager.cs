@@ -144,11 +144,10 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
                 // Only the file name part is used, so any folder in _filenameVorhersage is ignored
                 // and the blob is looked up under the mandant-specific path.
                 var memoryStream = blobProvider.GetStreamFromBlobStorage(Path.GetFileName(_filenameVorhersage), true);
-                // The extension test is case sensitive, so ".CSV" or ".XML" matches neither
-                // branch. In that case nothing is prepared and _vorhersageImport keeps whatever it
-                // held before.
-                if (_filenameVorhersage.Right(4) == ".csv") PrepareCSV(memoryStream);
-                if (_filenameVorhersage.Right(4) == ".xml") PrepareXml(memoryStream, importTyp);
+                // The extension test ignores case. For any other extension nothing is prepared and
+                // _vorhersageImport keeps whatever it held before.
+                if (string.Equals(_filenameVorhersage.Right(4), ".csv", StringComparison.OrdinalIgnoreCase)) PrepareCSV(memoryStream);
+                if (string.Equals(_filenameVorhersage.Right(4), ".xml", StringComparison.OrdinalIgnoreCase)) PrepareXml(memoryStream, importTyp);
             }
             catch (Exception x)
             {
@@ -213,9 +212,8 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
                                         // rounded to four places, the precision of SQL money.
                                         vorhersageSubItem.Vorhersage = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
                                         // Only the upper bound is capped. A negative value below
-                                        // SqlMoney.MinValue is not clamped, and converting it to
-                                        // SqlMoney throws.
-                                        if ((SqlMoney)vorhersageSubItem.Vorhersage > SqlMoney.MaxValue) { vorhersageSubItem.Vorhersage = (decimal)SqlMoney.MaxValue; }
+                                        // SqlMoney.MinValue is not clamped.
+                                        if (vorhersageSubItem.Vorhersage > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.Vorhersage = (decimal)SqlMoney.MaxValue; }
                                         break;
                                     // The sequence "@#@" in article numbers is turned back into an
                                     // underscore.
@@ -223,27 +221,27 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
                                     case abaEnum.AbsatzplanVorhersageColumns.AuspraegungsID: vorhersageSubItem.AuspraegungsID = ConversionHelper.ToInt32(item); break;
                                     case abaEnum.AbsatzplanVorhersageColumns.EnsembleMean:
                                         vorhersageSubItem.EnsembleMean = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
-                                        if ((SqlMoney)vorhersageSubItem.EnsembleMean > SqlMoney.MaxValue) { vorhersageSubItem.EnsembleMean = (decimal)SqlMoney.MaxValue; }
+                                        if (vorhersageSubItem.EnsembleMean > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.EnsembleMean = (decimal)SqlMoney.MaxValue; }
                                         break;
                                     case abaEnum.AbsatzplanVorhersageColumns.ARIMA:
                                         vorhersageSubItem.ARIMA = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
-                                        if ((SqlMoney)vorhersageSubItem.ARIMA > SqlMoney.MaxValue) { vorhersageSubItem.ARIMA = (decimal)SqlMoney.MaxValue; }
+                                        if (vorhersageSubItem.ARIMA > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.ARIMA = (decimal)SqlMoney.MaxValue; }
                                         break;
                                     case abaEnum.AbsatzplanVorhersageColumns.SARIMAX:
                                         vorhersageSubItem.SARIMAX = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
-                                        if ((SqlMoney)vorhersageSubItem.SARIMAX > SqlMoney.MaxValue) { vorhersageSubItem.SARIMAX = (decimal)SqlMoney.MaxValue; }
+                                        if (vorhersageSubItem.SARIMAX > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.SARIMAX = (decimal)SqlMoney.MaxValue; }
                                         break;
                                     case abaEnum.AbsatzplanVorhersageColumns.HWES:
                                         vorhersageSubItem.HWES = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
-                                        if ((SqlMoney)vorhersageSubItem.HWES > SqlMoney.MaxValue) { vorhersageSubItem.HWES = (decimal)SqlMoney.MaxValue; }
+                                        if (vorhersageSubItem.HWES > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.HWES = (decimal)SqlMoney.MaxValue; }
                                         break;
                                     case abaEnum.AbsatzplanVorhersageColumns.XGB:
                                         vorhersageSubItem.XGB = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
-                                        if ((SqlMoney)vorhersageSubItem.XGB > SqlMoney.MaxValue) { vorhersageSubItem.XGB = (decimal)SqlMoney.MaxValue; }
+                                        if (vorhersageSubItem.XGB > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.XGB = (decimal)SqlMoney.MaxValue; }
                                         break;
                                     case abaEnum.AbsatzplanVorhersageColumns.DeepLearning:
                                         vorhersageSubItem.DeepLearning = Math.Round(ConversionHelper.ToDecimal(item.Replace(".", ",")), 4);
-                                        if ((SqlMoney)vorhersageSubItem.DeepLearning > SqlMoney.MaxValue) { vorhersageSubItem.DeepLearning = (decimal)SqlMoney.MaxValue; }
+                                        if (vorhersageSubItem.DeepLearning > (decimal)SqlMoney.MaxValue) { vorhersageSubItem.DeepLearning = (decimal)SqlMoney.MaxValue; }
                                         break;
                                 }
                             }
@@ -330,7 +328,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
         private decimal CheckSQLMoneyMaxValue(decimal input)
         {
             decimal returnValue = input;
-            if ((SqlMoney)input > SqlMoney.MaxValue) { returnValue = (decimal)SqlMoney.MaxValue; }
+            if (input > (decimal)SqlMoney.MaxValue) { returnValue = (decimal)SqlMoney.MaxValue; }
             return returnValue;
         }
 
