@@ -170,7 +170,10 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic
             
             //Historiemodus übergeben?
             if (_historiemodus == HistorieModus.None)
+            {
+                valid = false;
                 _errors.Add(new ApplicationStateInfoItem(2502012, "Kein Historie-Modus ausgewählt bzw. übergeben!", "HistorieManager-Validation", ApplicationStateSeverity.Error));
+            }
 
 
             //Source-Belegart
@@ -285,7 +288,7 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
-                // The exception is logged and then passed on to the caller, unlike the Update and
+                // The exception is logged and then passed on to the caller, as in the Update and
                 // Save methods below.
                 throw ex;
             }
@@ -380,9 +383,10 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic
             }
             catch (Exception ex)
             {
-                // Errors are logged but not rethrown, so the caller gets no signal that the write
-                // did not happen. The same holds for the save methods below.
+                // Errors are logged and then passed on to the caller. The same holds for the save
+                // methods below.
                 TraceLog.LogException(ex);
+                throw ex;
             }
             return;  
         }
@@ -402,6 +406,7 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
+                throw ex;
             }
             return;
         }
@@ -420,6 +425,7 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
+                throw ex;
             }
             return;
         }
@@ -437,6 +443,7 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
+                throw ex;
             }
             return;
         }        
