@@ -418,7 +418,7 @@ namespace belnetor.Sage100.Wawi.Artikelschnellerfassung.RealTimeData.DataService
             {
                 var modus = (HistorieModus)(ConversionHelper.ToInt16(keys[0]));
                 var connID = ConversionHelper.ToString(keys[1]);
-                var connId = ConversionHelper.ToInt32(keys[0]);
+                var connId = ConversionHelper.ToInt32(keys[2]);
 
                 BusinessLogic.HistorieManager Manager = new BusinessLogic.HistorieManager(Mandant, connId, modus);
                 // Prepare receives the second key part as text.
