@@ -169,7 +169,7 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.BusinessLogic
         private void ChangeLiefertermin(BelegPosition belPosDest, Beleg belegSource)
         {
             // A null position is skipped so the loop over positions never throws here.
-            if (belPosDest == null)
+            if (belPosDest == null || belegSource == null)
                 return;
 
             // Destination and source positions are matched on the process position handle, not on
@@ -337,6 +337,9 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.BusinessLogic
         /// <param name="belegSource">Beleg</param>
         private void UebernahmeZuschlaege(Beleg belegDest, Beleg belegSource)
         {
+            if (belegSource == null)
+                return;
+
             // A new collection replaces any surcharges already on the destination, so they are
             // dropped, not merged.
             belegDest.Zuschlaege = new BelegZuschlagCollection();
@@ -356,7 +359,8 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.BusinessLogic
             // Creates a new document object and loads it by handle; the source is reloaded on
             // every call and not cached.
             var beleg = new Beleg(_mandant, erfassungsart);
-            beleg.Load(belIdSource);
+            if (!beleg.Load(belIdSource))
+                return null;
             return beleg;
         }
 
