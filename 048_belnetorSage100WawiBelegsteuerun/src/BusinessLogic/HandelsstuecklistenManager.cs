@@ -169,7 +169,9 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.BusinessLogic
                 // Restores the elements saved by Prepare; every position-level field is the same
                 // on each item, so the first one is enough.
                 _stuecklistenElemente = JsonConvert.DeserializeObject<List<HandelsstuecklistenElementItem>>(serializeStuecklistenElemente);
-                HandelsstuecklistenElementItem stuecklistenElementItem = _stuecklistenElemente.FirstOrDefault();
+                HandelsstuecklistenElementItem stuecklistenElementItem = _stuecklistenElemente?.FirstOrDefault();
+                if (stuecklistenElementItem == null)
+                    continue;
                 position.MengeBasis = stuecklistenElementItem.PosMengeBasis;
                 position.Mengenart = stuecklistenElementItem.PosMengenart;
                 position.Mengeneinheit = stuecklistenElementItem.PosMengeneinheit;
