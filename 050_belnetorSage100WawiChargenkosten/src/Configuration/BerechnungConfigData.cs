@@ -61,7 +61,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Configuration
             config.FactorKO = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.PropChargenpreisVkKosten) ? 1 : 0);
             config.FactorMA = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkMaterial) ? 1 : 0);
             config.FactorSS = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkStillstand) ? 1 : 0);
-            config.FactorSSLO = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkStillstand) ? 1 : 0);
+            config.FactorSSLO = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkStillstandLohn) ? 1 : 0);
             config.FactorVS = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkVerschnitt) ? 1 : 0);
             config.FactorWZ = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkWerkzeug) ? 1 : 0);
             config.FactorZk = Convert.ToInt16(man.PropertyManager.PropertiesAllUsers.GetBoolean((int)MandantenProps.abaManPropChargen.ChargenpreisVkZusatzkosten) ? 1 : 0);
