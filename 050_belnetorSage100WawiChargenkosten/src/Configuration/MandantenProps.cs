@@ -119,7 +119,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Configuration
             /// </summary>
             ChargenpreisVkArbeitsplatz = 250201013,                      // int16
             ChargenpreisVkArbeitsplatzLohn = 250201014,
-            ChargenpreisVkStillstandLohn = 250201018,            // int16
+            ChargenpreisVkStillstandLohn = 250201019,            // int16
             ChargenpreisVkFremdfertigung = 250201015,
             PropChargenpreisVkKosten = 250201016,
             ChargenpreisVkMaterial = 250201017,
