@@ -48,7 +48,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
                 auftraegeCache.Add(auftragKosten.FaBelId, auftragKosten);
 
                 // Alle notwendigen rekursiven Daten von den SubAuftraegen holen
-                InitSubAuftraege(man, auftragKosten, auftraegeCache, chargenCache, levelsLoad, currentLevel + 1);
+                InitSubAuftraege(man, auftragKosten, auftraegeCache, chargenCache, levelsLoad, currentLevel);
                 return auftragKosten;
             }
             catch (Exception ex)
@@ -371,7 +371,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.DataAccess
                 // would no longer pass the filter and their postings would keep the old price.
                 if (updateLagerbuchungMek)
                 {
-                    UpdatePreiseMaRueckmeldungenLagerbuchungMek(man, null, nurKostenGeaendert, nurEinzelpreisDifferenz, mindestEinzelpreisDifferenz, belIds);
+                    UpdatePreiseMaRueckmeldungenLagerbuchungMek(man, jahr, nurKostenGeaendert, nurEinzelpreisDifferenz, mindestEinzelpreisDifferenz, belIds);
                 }
 
                 TraceLog.LogVerbose(Resources.StatusUpdatePreisePpsMaLagerbuchung);
