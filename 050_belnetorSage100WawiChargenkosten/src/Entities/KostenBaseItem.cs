@@ -563,12 +563,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Entities
                 item.KostenManuell = KostenManuell;
 
             // Verkaufspreis darf nicht 0
-            if (KostenGesamt.GetValueOrDefault() == 0)
-            {
-                Preis = Preis;
-            }
-
-            item.KostenGesamt = KostenGesamt;
+            item.KostenGesamt = KostenGesamt.GetValueOrDefault() == 0 ? Preis : KostenGesamt;
             item.Preis = Preis;
             item.PreisEk = PreisEk;
         }
