@@ -380,21 +380,19 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                 // the variant is set to the unit price.
                 ChargenkostenEnum.PpsKostenberechnungBasis pps = (belnetor.Sage100.Wawi.Chargenkosten.Configuration.ChargenkostenEnum.PpsKostenberechnungBasis)_man.PropertyManager.PropertiesAllUsers.PpsKostenberechnungsBasis;
 
-                if (pps == belnetor.Sage100.Wawi.Chargenkosten.Configuration.ChargenkostenEnum.PpsKostenberechnungBasis.MittlererEk)
+                if (pps == belnetor.Sage100.Wawi.Chargenkosten.Configuration.ChargenkostenEnum.PpsKostenberechnungBasis.MittlererEk
+                    && _config.ChargenBerechnungPreis == ChargenkostenEnum.ChargenBerechnungPreis.MittlererEk)
                 {
-                    if (_config.ChargenBerechnungPreis == ChargenkostenEnum.ChargenBerechnungPreis.MittlererEk)
-                    {
-                        decimal kostenAlle = auftragKosten.KostenGesamt.GetValueOrDefault(); // KostenGesamt - enthält neue preise incl. zusatzkosten
+                    decimal kostenAlle = auftragKosten.KostenGesamt.GetValueOrDefault(); // KostenGesamt - enthält neue preise incl. zusatzkosten
 
-                        // Uses the day before the earliest start of the finished-goods booking as
-                        // the reference date, and the total cost including extra costs over the
-                        // quantity produced.
-                        MittlererEKBerechnung.Calculate(_man, fmRmKosten.Artikelnummer, fmRmKosten.AuspraegungId, fmRmKosten.MinDatumStart.AddDays(-1), auftragKosten.TotalMengeProduced, kostenAlle, false, false);
-                    }
-                    else
-                    {
-                        ChargeData.UpdateBerechnungPreisElbelorArtikelVarianten(_man, fmRmKosten.Artikelnummer, fmRmKosten.AuspraegungId, auftragKosten.EinzelPreis, _config.ChargenBerechnungPreis);
-                    }
+                    // Uses the day before the earliest start of the finished-goods booking as
+                    // the reference date, and the total cost including extra costs over the
+                    // quantity produced.
+                    MittlererEKBerechnung.Calculate(_man, fmRmKosten.Artikelnummer, fmRmKosten.AuspraegungId, fmRmKosten.MinDatumStart.AddDays(-1), auftragKosten.TotalMengeProduced, kostenAlle, false, false);
+                }
+                else if (_config.ChargenBerechnungPreis != ChargenkostenEnum.ChargenBerechnungPreis.MittlererEk)
+                {
+                    ChargeData.UpdateBerechnungPreisElbelorArtikelVarianten(_man, fmRmKosten.Artikelnummer, fmRmKosten.AuspraegungId, auftragKosten.EinzelPreis, _config.ChargenBerechnungPreis);
                 }
             }
 
@@ -582,8 +580,8 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
         {
             try
             {
-                // Manual total is rebuilt from scratch on each call. KostenManuell itself is not
-                // reset and keeps adding up.
+                // Manual total is rebuilt from scratch on each call. KostenManuell is not reset:
+                // the caller's CopyTo has just set it to the order's manual cost per unit.
                 if (chargeKosten.KostenManuellGesamt != null)
                     chargeKosten.KostenManuellGesamt = null;
 
