@@ -129,6 +129,8 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                     var ekChargenPreis = chargenPreis != null ? chargenPreis.Preis ?? 0 : 0;
                     var ewChargen = chargenPreis != null ? chargenPreis.PreisEk ?? 0 : 0;
                     var kostenManuell = chargenPreis != null ? chargenPreis.KostenManuell ?? 0 : 0;
+                    // The batch's stored additional costs per unit, as a total for the line.
+                    summeEkEinzelPreise = (chargenPreis != null ? chargenPreis.Zusatzkosten ?? 0 : 0) * pos.MengeBasis;
 
                     // The batch price is only written when it is still zero, unless the
                     // configuration allows overwriting existing purchase prices.
