@@ -330,11 +330,16 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                 hasReactivate = true;
             }
 
-            rm.Save(true, true, false);
-
-            // if job was reactivated again -> end Job (again):
-            if (hasReactivate)
-                auftragBeendet = belege.BelegBeenden(belege.BelegHandle, _man, false);
+            try
+            {
+                rm.Save(true, true, false);
+            }
+            finally
+            {
+                // if job was reactivated again -> end Job (again):
+                if (hasReactivate)
+                    auftragBeendet = belege.BelegBeenden(belege.BelegHandle, _man, false);
+            }
         }
 
         /// <summary>
