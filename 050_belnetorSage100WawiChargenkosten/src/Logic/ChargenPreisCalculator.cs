@@ -23,8 +23,10 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                 return ah.GetLetzterMEK();
 
             if (bc.AnyFactorDefined())
-                return ChargenKostenData.Get(man, artikel, auspraegungId, charge)
-                    .PreisLager.GetValueOrDefault();
+            {
+                var ck = ChargenKostenData.Get(man, artikel, auspraegungId, charge);
+                return ck == null ? 0M : ck.PreisLager.GetValueOrDefault();
+            }
             return ah.GetLetzterMEK();
         }
 
