@@ -136,7 +136,7 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
                                 // The mandant's state is cleared after copying, so the next cost
                                 // line's errors are not mixed with this one.
                                 _mandant.ApplicationStateInfo.Clear();
-                                Errors.AppendError(25020, string.Format("Kostentyp: {0} Fehler beim Löschen der Fibu-Tan {1}: {2}", kosten.KostenType.ToString(), kosten.BuchungProcessed.FibuTan, kosten.BuchungProcessed.Errors));
+                                Errors.AppendError(25020, string.Format("Kostentyp: {0} Fehler beim Löschen der Fibu-Tan {1}: {2}", kosten.KostenType.ToString(), kosten.BuchungProcessed.FibuTan, kosten.BuchungProcessed.Errors.GetDescriptionSummary()));
                             }
                         }
 
@@ -179,12 +179,13 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.Logic
             catch (Exception ex)
             {
                 TraceLog.LogException(ex);
+                success = false;
                 throw;
             }
             finally
             {
-                // Also runs after a rethrown exception. In that case success may still be true, so
-                // the result tables below are rewritten although the postings were rolled back.
+                // Also runs after a rethrown exception. In that case success is false, so only the
+                // errors are written below and the result tables are kept.
                 if (exception)
                     _mandant.MainDevice.GenericConnection.RollbackTransaction();
 
