@@ -99,6 +99,7 @@ namespace belnetor.Sage100.Wawi.ChargenXML.Jobs
 
                             // Files lie in a subfolder per supplier code, e.g. export
                             // folder\S100\file.xml.
+                            if (string.IsNullOrEmpty(xmlContent.SupplierCode) || string.IsNullOrEmpty(xmlContent.FileName)) continue;
                             var fullFileName = Path.Combine(_xmlExportPath, xmlContent.SupplierCode, xmlContent.FileName);
                             if (!ValidateUpload(xmlContent, fullFileName)) continue;
 
@@ -206,7 +207,7 @@ namespace belnetor.Sage100.Wawi.ChargenXML.Jobs
             var url =
                 $"https://upload-portal.example/api/Upload/PostXML?languageCode={lang}&user={username}&password={password}";
 
-            var client = new RestClient();
+            var client = new RestClient(url);
             var request = new RestRequest();
             request.Method = Method.POST;
             request.AddHeader("Accept", "text/xml");
