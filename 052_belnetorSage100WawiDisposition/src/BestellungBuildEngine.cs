@@ -155,9 +155,13 @@ namespace belnetor.Sage100.Wawi.Disposition
 						}
 						else
 						{
-							// Need fits within the contract rest: round up to whole packs, which
-							// can end a little above the rest.
+							// Need fits within the contract rest: round up to whole packs, then
+							// step back one pack if that overshoots the rest.
 							mengeInRahmenCrteateArtikelPosition = Math.Floor((mengeInRahmenCrteateArtikelPosition + item.GebindeBasisME.GetValueOrDefault() - 1) / item.GebindeBasisME.GetValueOrDefault()) * item.GebindeBasisME.GetValueOrDefault();
+							if (mengeInRahmenCrteateArtikelPosition > rahmenVertragPosition.MengeBasis)
+								mengeInRahmenCrteateArtikelPosition -= item.GebindeBasisME.GetValueOrDefault();
+							if (mengeInRahmenCrteateArtikelPosition <= 0)
+								continue;
 						}
 					}
 
@@ -303,7 +307,7 @@ namespace belnetor.Sage100.Wawi.Disposition
 							RefreshDispostapel(dispoItemInProzess);
 
 							dispoItemInProzess.Disponieren = 0;
-							if (belegInProzess.IstRavStammdatenBelegart())
+							if (belegInProzess.IstRavStammdatenBelegart() || _formular == "Rahmenvertrag")
 							{
 								dispoItemInProzess.DisponierenRahmen = 0;
 							}
