@@ -122,11 +122,12 @@ namespace belnetor.Sage100.Wawi.Disposition.BusinessLogic
                 Sql += "               from ELBELORArtikelPlanungPositionen app inner join abaDisDatum d on d.Datum = app.Datum " ;  
                 Sql += "               where app.Mandant = @Mandant and app.PlanID = @PlanID and app.Datum < CAST(@Datum AS date)) posQuelle "; 
                 Sql += "              on posQuelle.Mandant = posZiel.Mandant and posQuelle.PlanID = posZiel.PlanID"; 
+                Sql += "              and posQuelle.Artikelnummer = posZiel.Artikelnummer and posQuelle.AuspraegungID = posZiel.AuspraegungID";
 
                 // The offsets assume an encoding in abaDisDatum where the year sits above the
                 // period number, so subtracting 1000 or 100 selects the same period one year
                 // earlier. Any other interval type adds no period condition and joins every source
-                // row to every target row.
+                // row to every target row of the same article and variant.
                 switch(absatzplan.IntervallArt)
                 {
                     case IntervallArten.Monat:
