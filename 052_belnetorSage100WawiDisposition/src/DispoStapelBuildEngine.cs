@@ -68,7 +68,7 @@ namespace belnetor.Sage100.Wawi.Disposition
                 stapelItem.Bestellwoche = CalendarWeekDIN1355.FromDate(termin).ToInt32;
                 // When dates are not day-exact, the order date is moved to the first day of the
                 // calendar week, and the week number comes from the requested date.
-                stapelItem.Bestelltermin = CalendarWeekDIN1355.FromInt32(ConversionHelper.ToInt32(termin)).FirstDayDate;
+                stapelItem.Bestelltermin = CalendarWeekDIN1355.FromDate(termin).FirstDayDate;
             }
 
             stapelItem.Gebindefaktor = gebindeFaktor;
@@ -200,7 +200,7 @@ namespace belnetor.Sage100.Wawi.Disposition
                     Dispositionswoche = stapelItem.Value.DispowocheValue,
                     Bestelltermin = stapelItem.Value.BestellterminValue,
                     Dispositionstermin = stapelItem.Value.DispoterminValue,
-                    AnzahlBestellvorschlaege = stapelItem.Value.BestellwocheValue,
+                    AnzahlBestellvorschlaege = 0,
                     AnzahlFertigungsanforderungen = 0,
                     AnzahlFremdfertigung = 0,
                     MitGebindefaktor = stapelItem.Value.Gebindefaktor,
@@ -211,6 +211,7 @@ namespace belnetor.Sage100.Wawi.Disposition
                     _dispoStapelStandorte.FirstOrDefault(p => p.Key.Contains(stapelItem.Key));
 
                 var dispoItems = DispoItemsInProcess.Where(p => p.Standort == dispoStapelStandort.Value.Standort);
+                stapel.AnzahlBestellvorschlaege = dispoItems.Count();
                 foreach (var item in dispoItems)
                 {
                     var disPos = GetDispoPos(stapel, item);
