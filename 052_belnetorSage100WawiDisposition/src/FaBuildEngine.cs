@@ -84,7 +84,7 @@ namespace belnetor.Sage100.Wawi.Disposition
             // Replace mode uses only the planning quantity. Any other mode leaves the quantity at
             // zero.
             if (faAendernModus == DispoKonstanten.FertigungsauftragAendernModus.FertigungsauftragMengeSummieren) 
-                menge = new MengePositionItem { MengeBasis = item.Disponieren.GetValueOrDefault() + fa.Fertigungsmenge };
+                menge = new MengePositionItem { MengeBasis = item.Disponieren.GetValueOrDefault() + new MengenCalculator(artItem).GetMengeBasis(fa.Fertigungsmenge, ArtikelMengenart.Fertigung) };
 
             if (faAendernModus == DispoKonstanten.FertigungsauftragAendernModus.FertigungsauftragMengeErsetzen) 
                 menge = new MengePositionItem { MengeBasis = item.Disponieren.GetValueOrDefault() };
@@ -155,11 +155,11 @@ namespace belnetor.Sage100.Wawi.Disposition
                         // Split works on base-unit quantities, so the maximum lot size is
                         // converted to base units first.
                         result = menge.Split(losgroesseBasis);
-                        // This compares base quantities with the minimum lot size in production
-                        // units, so the two only match when the units are equal. A last partial
-                        // lot below the minimum is raised to it, so the total can exceed the
+                        var minGrosseBasis = mengenCalc.GetMengeBasis(minGrosse, ArtikelMengenart.Fertigung);
+                        // The minimum lot size is converted to base units before comparing. A last
+                        // partial lot below the minimum is raised to it, so the total can exceed the
                         // planned quantity.
-                        result.ForEach(p => p.MengeBasis = (p.MengeBasis < minGrosse) ? minGrosse : p.MengeBasis);
+                        result.ForEach(p => p.MengeBasis = (p.MengeBasis < minGrosseBasis) ? minGrosseBasis : p.MengeBasis);
                     }
                     else  // Auf Produktionsgebinde aufrunden
                     {
@@ -251,8 +251,9 @@ namespace belnetor.Sage100.Wawi.Disposition
                 var modus = (DispoKonstanten.FertigungsauftragAendernModus)bag.ShortValues["FertigungsauftragAendernModus"].ToInt16();
                 var faBelID = bag.IntegerValues["Fertigungsauftrag"].ToInt32();
                 // Changing an order takes only the first production article. If there is none,
-                // item is null and the next line throws.
+                // nothing is changed.
                 var item = DispoItems.Where(d => d.IstFertigungsartikel).FirstOrDefault();
+                if (item == null) return;
                 var termin = terminierungsart == 1 ? item.SollStart : item.SollEnde;
 
                 if (termin == null) termin = DateTime.Today;
@@ -313,15 +314,15 @@ namespace belnetor.Sage100.Wawi.Disposition
         }
 
         /// <summary>
-        /// Walks the sub-orders recursively and sets the location field to "ohne" only where it is
-        /// empty. The standort parameter is passed down but never written.
+        /// Walks the sub-orders recursively and sets the location field to the given location only
+        /// where it is empty.
         /// </summary>
         private void SetStandortUnterFa(Beleg fa, string standort)
         {
             foreach (Beleg belegPosition in fa.Belege)
             {
                 if ( string.IsNullOrWhiteSpace(ConversionHelper.ToString(belegPosition.UserDefinedFields["USER_StandOrt"].Value)) )
-                    belegPosition.UserDefinedFields["USER_StandOrt"].Value = "ohne";
+                    belegPosition.UserDefinedFields["USER_StandOrt"].Value = standort;
 
                 SetStandortUnterFa(belegPosition, standort);
             }
