@@ -65,7 +65,9 @@ namespace belnetor.Sage100.Wawi.Disposition.Helpers
             // 25 with a conversion factor of 10 gives 2.5, so 3 purchase units are priced.
             if (field != "Disponieren")
             {
-                wertM = Math.Ceiling(statistikBenutzerItem.Disponieren.Value / statistikBenutzerItem.UmrechnungsfaktorEK.GetValueOrDefault());
+                wertM = statistikBenutzerItem.UmrechnungsfaktorEK.GetValueOrDefault() != decimal.Zero
+                    ? Math.Ceiling(statistikBenutzerItem.Disponieren.Value / statistikBenutzerItem.UmrechnungsfaktorEK.GetValueOrDefault())
+                    : statistikBenutzerItem.Disponieren.Value;
             }
             else
             {
@@ -80,7 +82,7 @@ namespace belnetor.Sage100.Wawi.Disposition.Helpers
                 // The list price is in purchase units unless the purchase unit equals the base
                 // unit, so the two branches convert in opposite directions to fill both the
                 // base-unit price and the purchase-unit price.
-                if (statistikBenutzerItem.Einkaufsmengeneinheit == artikel.Basismengeneinheit)
+                if (artikel != null && statistikBenutzerItem.Einkaufsmengeneinheit == artikel.Basismengeneinheit)
                 {
                     statistikBenutzerItem.EinzelpreisBasisME = wertE;
                     statistikBenutzerItem.EinzelpreisEKME = wertE * statistikBenutzerItem.UmrechnungsfaktorEK;
@@ -159,7 +161,7 @@ namespace belnetor.Sage100.Wawi.Disposition.Helpers
             if (disponierenNeu != decimal.Zero) statistikBenutzerItem.DisponierenRahmen = disponierenNeu;
             // A new price of zero keeps the stored framework-contract price, as a zero quantity
             // does for the quantity.
-            if (ravEinzelpreisNeu != 0.0m) statistikBenutzerItem.RAVEinzelpreis = ravEinzelpreisNeu;
+            if (ravEinzelpreisNeu.HasValue && ravEinzelpreisNeu != 0.0m) statistikBenutzerItem.RAVEinzelpreis = ravEinzelpreisNeu;
 
             // Same formula as the purchase-order total but using the framework-contract price,
             // with the discount divided by 100. Any null part makes the total null, which the
