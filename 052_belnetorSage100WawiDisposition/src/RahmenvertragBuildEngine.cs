@@ -129,9 +129,9 @@ namespace belnetor.Sage100.Wawi.Disposition
             {
                 if (!RahmenvertragManager.TryCreateRahmenvertraege(Man, rvGroup.ToList(), AppDate, AppYear, out List<Beleg> belege))
                 {
-                    // This scans every contract, not just the current group. Once one group fails,
-                    // errors already set on contracts from earlier groups are recorded again.
-                    foreach (var item in Rahmenvertraege.Where(rv => !string.IsNullOrEmpty(rv.BelegCreationFailedFehler)))
+                    // This scans only the contracts of the current group, so errors set on
+                    // contracts from earlier groups are not recorded again.
+                    foreach (var item in rvGroup.Where(rv => !string.IsNullOrEmpty(rv.BelegCreationFailedFehler)))
                     {
                         // The planning item is matched on article, variant and the USER_Standort
                         // field copied in Prepare. First throws if no item matches.
@@ -154,9 +154,13 @@ namespace belnetor.Sage100.Wawi.Disposition
 
             foreach (var beleg in createdBelege)
             {
-                foreach (BelegPosition belegPosition in beleg.Positionen)
+                foreach (BelegPosition belegPosition in beleg.Positionen.Where(p => p.Positionstyp == Positionstyp.Artikel))
                 {
                     var item = RahmenvertragData.GetRahmenvertrag(belegPosition);
+                    if (item is null)
+                    {
+                        continue;
+                    }
                     var dispoItem = DispoItemsInProcess.First(i => i.Artikelnummer == item.Artikelnummer && i.AuspraegungID == item.AuspraegungId && i.Standort == ConversionHelper.ToString(item.UserDefinedFields[@"USER_Standort"].Value));
                     // Each position's planning item gets the Beleg's error summary. This string
                     // can be empty when the Beleg has no errors, and then the final loop still
