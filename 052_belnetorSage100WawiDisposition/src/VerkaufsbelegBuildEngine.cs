@@ -118,7 +118,7 @@ namespace belnetor.Sage100.Wawi.Disposition
             pos.RefreshMenge(true, 0);
             if (standort.Artikel.Exists(a => a.Artikelnummer == item.Artikelnummer && a.AuspraegungID == item.AuspraegungID && a.PlatzID > 0))
             {
-                StandortArtikel standortArt = standort.Artikel.FirstOrDefault(a => a.Artikelnummer == item.Artikelnummer && a.AuspraegungID == item.AuspraegungID);
+                StandortArtikel standortArt = standort.Artikel.FirstOrDefault(a => a.Artikelnummer == item.Artikelnummer && a.AuspraegungID == item.AuspraegungID && a.PlatzID > 0);
                 string lagerplatzKbz = LagerData.LagerplatzToKurzbezeichnung(Man, standortArt.PlatzID.GetValueOrDefault());
                 pos.SetLagerplatz(standortArt.PlatzID.GetValueOrDefault(), lagerplatzKbz);
             }
