@@ -135,7 +135,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                     Lieferant = dasbItem.Lieferant,
                     LieferantMatchcode = string.Format("{0} | {1}", dasbItem.Lieferant, dasbItem.LieferantMatchcode),
                     Disponieren = (dasbItem.Disponieren ?? 0),
-                    DisponierenEK = (dasbItem.Disponieren ?? 0) / (dasbItem.UmrechnungsfaktorEK ?? 0),
+                    DisponierenEK = (dasbItem.Disponieren ?? 0) / ((dasbItem.UmrechnungsfaktorEK ?? 0) == 0 ? 1 : dasbItem.UmrechnungsfaktorEK.Value),
                     UmrechnungsfaktorEK = (dasbItem.UmrechnungsfaktorEK ?? 0),
                     Mindestbestellmenge = (dasbItem.MindestestellmengeBasisME ?? 0),
                     Gebindemenge = (dasbItem.GebindeBasisME ?? 0),
@@ -161,8 +161,8 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                 {
                     Liefertermin = dasbItem.Liefertermin ?? new DateTime(),
                     MengeBasis = (dasbItem.Disponieren ?? 0),
-                    MengeEK = (dasbItem.Disponieren ?? 0) / (dasbItem.UmrechnungsfaktorEK ?? 0),
-                    UmrechnungsfaktorEK = (dasbItem.UmrechnungsfaktorEK ?? 0),
+                    MengeEK = (dasbItem.Disponieren ?? 0) / ((dasbItem.UmrechnungsfaktorEK ?? 0) == 0 ? 1 : dasbItem.UmrechnungsfaktorEK.Value),
+                    UmrechnungsfaktorEK = ((dasbItem.UmrechnungsfaktorEK ?? 0) == 0 ? 1 : dasbItem.UmrechnungsfaktorEK.Value),
                     Mindestbestellmenge = (dasbItem.MindestestellmengeBasisME ?? 0),
                     Gebindemenge = (dasbItem.GebindeBasisME ?? 0),
                     DezimalstellenBasis = daItem.DezimalstellenBasis,
@@ -254,7 +254,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                         {
                             // Base quantity edits are rounded to a multiple of the package factor.
                             // The EK quantity then follows the rounded value.
-                            p.MengeBasis = Math.Ceiling((p.MengeBasis + p.UmrechnungsfaktorVPEK - 1) / p.UmrechnungsfaktorVPEK) * p.UmrechnungsfaktorVPEK;
+                            p.MengeBasis = Math.Ceiling(p.MengeBasis / p.UmrechnungsfaktorVPEK) * p.UmrechnungsfaktorVPEK;
                             p.MengeEK = p.MengeBasis / p.UmrechnungsfaktorEK;
                         }
                     }
@@ -288,7 +288,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                             // After an EK edit, the base quantity is rounded to a package multiple
                             // and the EK quantity is taken back from it, so the two stay
                             // consistent.
-                            p.MengeBasis = Math.Ceiling((p.MengeBasis + p.UmrechnungsfaktorVPEK - 1) / p.UmrechnungsfaktorVPEK) * p.UmrechnungsfaktorVPEK;
+                            p.MengeBasis = Math.Ceiling(p.MengeBasis / p.UmrechnungsfaktorVPEK) * p.UmrechnungsfaktorVPEK;
                             p.MengeEK = p.MengeBasis / p.UmrechnungsfaktorEK;
                         }
                     }
@@ -426,6 +426,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                 if (!Validate()) return;
 
                 int i = 0;
+                var fehlgeschlagen = new List<DisArtikelStatistikBenutzer>();
                 foreach (DisArtikelStatistikBenutzer dasb in _tmpDispoItems)
                 {
                     i++;
@@ -435,6 +436,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                     // the loop. The PositionLiefertermin case is handled once after the loop.
                     if (_dataContainer.LieferterminModus == Constants.MengenaufteilungLieferterminModus.BelegLiefertermin)
                     {
+                        int fehlerVorher = _errors.Count;
                         if (_dataContainer.Erfassungsart == (int)DispoKonstanten.ExecutionType.ErzeugeBelege)
                         {
                             ExecuteBelegeErzeugen(_dataContainer.Belegkennzeichen, _dataContainer.Belegdatum, _dataContainer.Belegjahr, dasb.ConnId);
@@ -452,6 +454,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                             // has already required it to have a value.
                             ExecuteDispostapelErzeugen(_dataContainer.Belegdatum, _dataContainer.Belegjahr, dasb.ConnId, dispostapel, _dataContainer.Standort, dasb.Liefertermin.Value, _dataContainer.GebindeFaktorBeruecksichtigen, _dataContainer.MindestBestellMengeBeruecksichtigen);
                         }
+                        if (_errors.Count > fehlerVorher) fehlgeschlagen.Add(dasb);
                         // The changed flag is reset right after each document, so the next
                         // iteration works only on its own entry.
                         DisArtikelStatistikBenutzerData.ResetGeaendert(_connection, _transaction, dasb.RecordId);
@@ -477,9 +480,10 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                     }
                 }
 
-                // Alle erzeugten Einträge löschen, da kopierter Eintrag vorhanden
+                // Erzeugte Einträge löschen, deren Beleg erzeugt wurde, da kopierter Eintrag vorhanden
                 foreach (DisArtikelStatistikBenutzer dasb in _tmpDispoItems)
                 {
+                    if (fehlgeschlagen.Contains(dasb) || (_dataContainer.LieferterminModus == Constants.MengenaufteilungLieferterminModus.PositionLiefertermin && _errors.Count > 0)) continue;
                     DisArtikelStatistikBenutzerData.Delete(_connection, _transaction, _mandant.Id, dasb.RecordId);
                 }
             }
@@ -548,8 +552,8 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                 pb.StringValues["Dispostapel"] = dispostapel;
                 pb.StringValues["Standort"] = standort;
                 pb.ObjectValues["Termin"] = liefertermin;
-                pb.ShortValues["GebindeFaktor"] = 0;
-                pb.ShortValues["MindestBestellMenge"] = 0;
+                pb.ShortValues["GebindeFaktor"] = (short)(useGebindefaktor ? 1 : 0);
+                pb.ShortValues["MindestBestellMenge"] = (short)(useMindestbestellmenge ? 1 : 0);
 
                 DispoStapelBuildEngine be = new DispoStapelBuildEngine();
                 be.Init(_mandant, connId, belegdatum, belegjahr);
