@@ -61,9 +61,9 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess
                 _canceled = true;
                 _canceledMessage = "Disposition DatenVorbereiten wird ausgeführt.";
                 // The cancel flag goes out as custom parameters with the value "-1";
-                // ValidateResult reads the names "_Canceled" and "_CanceledMessage", not these.
-                CustomParameters.Add(new NamedParameter("Canceled", "-1", DataTypeSimple.Integer));
-                CustomParameters.Add(new NamedParameter("CanceledMessage", _canceledMessage, DataTypeSimple.String));
+                // ValidateResult reads them by the names "_Canceled" and "_CanceledMessage".
+                CustomParameters.Add(new NamedParameter("_Canceled", "-1", DataTypeSimple.Integer));
+                CustomParameters.Add(new NamedParameter("_CanceledMessage", _canceledMessage, DataTypeSimple.String));
                 return;
             }
             else
