@@ -17,6 +17,9 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess
     {
         protected override string Name => "DisArtikelGraph";
 
+        private static readonly System.Random s_connIDRandom = new System.Random();
+        private static readonly object s_connIDRandomLock = new object();
+
         /// <summary>
         /// Rows are passed through unchanged; all work happens in Prepare.
         /// </summary>
@@ -38,10 +41,11 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess
             int auspraegungID = ConversionHelper.ToInt32((CustomParameters.TryGetItem("AuspraegungID").Value.FormatUnQuoted()));
             string standort = ConversionHelper.ToString((CustomParameters.TryGetItem("Standort").Value.FormatUnQuoted()));
 
-            // When no ID is given, a random one from 0 to 998 is drawn; it can still be 0 and can
+            // When no ID is given, a random one from 1 to 998 is drawn from a shared generator; it can
             // collide with another caller's ID.
             if (intConnID == 0)
-                intConnID = (new System.Random()).Next(999);
+                lock (s_connIDRandomLock)
+                    intConnID = s_connIDRandom.Next(1, 999);
 
             // Runs on the tenant's own connection and transaction, so the prepared data is visible
             // to the query that follows.
