@@ -16,14 +16,14 @@ namespace belnetor.Disposition
         /// (matched without regard to case) to a column of the same name. A connection that was
         /// closed is opened here and closed again afterwards; an open connection is left open.
         /// </summary>
-        public static void BulkInsert<T>(this SqlConnection conn, string destinationTable, IEnumerable<T> items, string bulkIgnoreProperties = null, int? commandTimeout = null)
+        public static void BulkInsert<T>(this SqlConnection conn, string destinationTable, IEnumerable<T> items, string bulkIgnoreProperties = null, int? commandTimeout = null, SqlTransaction transaction = null)
         {
             var wasOpen = conn.State == System.Data.ConnectionState.Open;
             if (!wasOpen) conn.Open();
 
             try
             {
-                using (var bulkCopy = new SqlBulkCopy(conn))
+                using (var bulkCopy = new SqlBulkCopy(conn, SqlBulkCopyOptions.Default, transaction))
                 {
                     if (commandTimeout.HasValue)
                     {
