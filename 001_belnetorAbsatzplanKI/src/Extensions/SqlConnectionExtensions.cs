@@ -12,7 +12,7 @@ namespace belnetor.AbsatzplanKI.Extensions
         /// Writes the rows of dataTable to destinationTable in one bulk copy. A connection passed
         /// in closed is opened here and closed again afterwards; one passed in open stays open.
         /// </summary>
-        public static void BulkInsert<T>(this SqlConnection conn, string destinationTable, IEnumerable<T> items, DataTable dataTable, string bulkIgnoreProperties = null, int? commandTimeout = null)
+        public static void BulkInsert<T>(this SqlConnection conn, string destinationTable, IEnumerable<T> items, DataTable dataTable, string bulkIgnoreProperties = null, int? commandTimeout = null, SqlTransaction transaction = null)
         {
             bool ClosConnectionAfterwards = false;
             if (conn.State != ConnectionState.Open)
@@ -23,7 +23,7 @@ namespace belnetor.AbsatzplanKI.Extensions
 
             try
             {
-                using (var sqlbulk = new SqlBulkCopy(conn))
+                using (var sqlbulk = new SqlBulkCopy(conn, SqlBulkCopyOptions.Default, transaction))
                 {
                     // Without a value, the SqlBulkCopy default timeout applies.
                     if (commandTimeout.HasValue)
