@@ -27,7 +27,7 @@ namespace belnetor.Disposition
             if (sqlConnection == null)
                 throw new NotSupportedException("Only SqlConnection Supported");
 
-            sqlConnection.BulkInsert("abaDisBedarf", items, null, 0);
+            sqlConnection.BulkInsert("abaDisBedarf", items, null, 0, trans as SqlTransaction);
         }
     }
 }
