@@ -56,7 +56,7 @@ namespace belnetor.Disposition
 
             conn.Execute("delete from abaDisAutoDispoHierarchie where mandant = @mandant", new { Mandant = mandant }, transaction: trans, commandTimeout: 0);
 
-            connection.BulkInsert("abaDisAutoDispoHierarchie", items);
+            connection.BulkInsert("abaDisAutoDispoHierarchie", items, transaction: trans as System.Data.SqlClient.SqlTransaction);
         }
 
         /// <summary>
