@@ -71,7 +71,7 @@ namespace belnetor.Disposition
             var sqlConn = conn as System.Data.SqlClient.SqlConnection;
             if (sqlConn == null) throw new System.NotSupportedException("Only SqlConnection Supported");
 
-            sqlConn.BulkInsert<DisArtikel>("abaDisArtikel", items);
+            sqlConn.BulkInsert<DisArtikel>("abaDisArtikel", items, transaction: trans as System.Data.SqlClient.SqlTransaction);
         }
     }
 }
