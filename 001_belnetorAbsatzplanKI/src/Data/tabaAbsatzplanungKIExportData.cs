@@ -103,7 +103,7 @@ namespace belnetor.AbsatzplanKI.Data
 
             DataTable dt = CreateDataTable(items);
 
-            sqlconn.BulkInsert(TableExport, items, dt);
+            sqlconn.BulkInsert(TableExport, items, dt, transaction: trans as SqlTransaction);
         }
 
         /// <summary>
