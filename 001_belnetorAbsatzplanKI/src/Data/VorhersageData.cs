@@ -60,7 +60,7 @@ namespace belnetor.AbsatzplanKI.Data
 
             DataTable dt = CreateDataTable(items);
 
-            sqlconn.BulkInsert(TableImportItems, items, dt);
+            sqlconn.BulkInsert(TableImportItems, items, dt, transaction: trans as SqlTransaction);
         }
 
         /// <summary>
