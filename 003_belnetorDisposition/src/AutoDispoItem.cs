@@ -174,7 +174,7 @@ namespace belnetor.Disposition
 
 			foreach (var item in SubItems.Where(i => i.Menge > 0))
 			{
-				item.SetMengenichtVerfuegbarFromParent(menge * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 0), meldung);
+				item.SetMengenichtVerfuegbarFromParent(menge * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 1), meldung);
 			}
 		}
 		internal void AddMengeGedeckt(decimal gedeckt)
@@ -186,7 +186,7 @@ namespace belnetor.Disposition
 
             foreach (var item in SubItems.Where(i => i.Menge > 0))
 			{
-				item.AddMengeGedeckt(gedeckt * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 0));
+				item.AddMengeGedeckt(gedeckt * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 1));
 			}
 		}
 
@@ -205,7 +205,7 @@ namespace belnetor.Disposition
 
 			foreach (var item in SubItems.Where(i => i.Menge > 0))
 			{
-				item.AddMengeGedeckt(menge * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 0));
+				item.AddMengeGedeckt(menge * (item.Menge ?? 0) / (item.UmrechnungsFaktor ?? 1));
 			}
 		}
 
