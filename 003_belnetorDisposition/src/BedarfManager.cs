@@ -171,7 +171,7 @@ namespace belnetor.Disposition
                 var termin = startTermin;
 
                 // Ende der Betrachtung
-                var periodeBis = ordered.Last().Sollendetermin.GetValueOrDefault();
+                var periodeBis = ordered.Max(o => o.Sollendetermin.GetValueOrDefault());
 
                 // Inclusive bound: an order due exactly on periodeBis still falls into a final
                 // period.
