@@ -302,16 +302,16 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
 			TraceLog.LogVerbose("AbsatzplanManager.PreparePositionen BEGIN");
 			try
 			{
-				// For an interval type other than month or week, this empty item stays in place
-				// and no positions are imported.
+				// For an interval type other than month or week, or when no import of that type
+				// exists, this empty item stays in place and no positions are imported.
 				VorhersageImportItem vonImportVorhersageDatei = new VorhersageImportItem();
 				if (tabsatzplanItem.Intervallart == AbsatzplanIntervallArten.Monat)
 				{
-					vonImportVorhersageDatei = VorhersageData.GetMonat(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id);
+					vonImportVorhersageDatei = VorhersageData.GetMonat(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id) ?? vonImportVorhersageDatei;
 				}
 				else if (tabsatzplanItem.Intervallart == AbsatzplanIntervallArten.Woche)
 				{
-					vonImportVorhersageDatei = VorhersageData.GetWoche(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id);
+					vonImportVorhersageDatei = VorhersageData.GetWoche(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id) ?? vonImportVorhersageDatei;
 				}
 				foreach (VorhersageImportSubItem vorhersageItem in vonImportVorhersageDatei.ImportSubItems)
 				{
