@@ -70,5 +70,22 @@ namespace AbsatzplanKI.Tests
                 Assert.Equal(30m, Convert.ToDecimal(pos[0].MengeBasis0));
             }
         }
+
+        // AKI-03 with the XGB model: the monthly plan takes the month's sum of the XGB forecasts (25 + 15 in January).
+        [Fact]
+        public void AbsatzplanImport_MonthlyXgbForecast()
+        {
+            using (var man = AkiDatabase.Open(out _))
+            {
+                AkiDatabase.Macro(man, new MacroProcessAbsatzplanImport(), out var cancel, out var message,
+                    "_Method=Execute", "pImportModus=3", "pAbsatzplanImportKIMethode=5", "pAbsatzplanPlannummer=KI-XGB",
+                    "pAbsatzplanPlannummerAuswahl=", "pAbsatzplanBezeichnung1=Prognose", "pAbsatzplanMatchcode=KI", "pAbsatzplanPlanart=0",
+                    "pAbsatzplanIntervallArt=3", "pAbsatzplanIntervallStartArt=1", "pAbsatzplanPlanstart=2027-01-01", "pAbsatzplanPlanende=2027-12-31", "pAktiv=-1");
+                var conn = man.MainDevice.RealConnection();
+                var planId = conn.QuerySingle<int>("select PlanID from ELBELORArtikelplanung where Mandant = 1 and Plannummer = 'KI-XGB'");
+                var menge = conn.Query<decimal>("select MengeBasis0 from ELBELORArtikelplanungPositionen where Mandant = 1 and PlanID = @planId order by Datum", new { planId }).ToList();
+                Assert.Equal(new[] { 40m, 35m }, menge);
+            }
+        }
     }
 }
