@@ -150,6 +150,23 @@ namespace Disposition.Tests
             }
         }
 
+        // DISPO-08: marking a row changed sums the user's changed rows of this company only (100), not also those of
+        // the same user in company 2 (macro DispoArtikelStatBenutzerMarkGeaendert).
+        [Fact]
+        public void DispoArtikelStatBenutzerMarkGeaendert_TotalOfOneCompany()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("UPDATE abaDisArtikelStatistikBenutzer SET GesamtPreis = 100 WHERE RecordId = 1");
+                conn.Execute("UPDATE tabaDisArtikelStatistikBenutzer SET IstGeaendert = -1 WHERE Mandant = 1");
+                conn.Execute("INSERT INTO abaDisArtikelStatistikBenutzer (ConnId, Mandant, Artikelnummer, AuspraegungID, Standort, Benutzer, GesamtPreis, IstGeaendert) VALUES (1, 2, 'D-100', 0, 'ohne', 'sa', 50, -1)");
+                Macro(man, "DispoArtikelStatBenutzerMarkGeaendert", out var cancel, out var msg, "_MethodName=SetGeandert", "_RecordId=1", "_Benutzer=sa");
+                Assert.False(cancel, msg);
+                Assert.Equal(100m, conn.QuerySingle<decimal>("select Gesamtpreis from tabaDisArtikelStatistikBenutzer where Mandant = 1 and Benutzer = 'sa'"));
+            }
+        }
+
         // DISPO-09: "emergency quantity to order" puts the row's emergency demand, rounded up to whole packs, into the
         // proposal and the quantity to order (macro DispoSetDisponierenNotMenge); the company's planning setting is read
         // back by number (macro class DispoGetMandantProperty).
