@@ -216,7 +216,7 @@ namespace belnetor.Disposition
                        .OrderBy(c => c.Verfallsdatum);
 
             if (mhdAusschliessen)
-                orderedChargen = orderedChargen.Where(c => c.Verfallsdatum >= termin)
+                orderedChargen = orderedChargen.Where(c => c.Verfallsdatum == null || c.Verfallsdatum >= termin)
                                                .OrderBy(c => c.Verfallsdatum);
 
             foreach (var charge in orderedChargen)
@@ -343,7 +343,7 @@ namespace belnetor.Disposition
         {
             List<BestandItem> results = new List<BestandItem>();
             var sources = Values.Where(b => b.Menge > 0 && b.ValidFrom <= termin);
-            if (mhdAusschlissen) sources = sources.Where(b => b.Verfallsdatum >= termin);
+            if (mhdAusschlissen) sources = sources.Where(b => b.Verfallsdatum == null || b.Verfallsdatum >= termin);
             sources = sources.OrderBy(b => b.Verfallsdatum);
 
             // While safety stock blocks, only the quantity above SicherheitsMenge can be handed
