@@ -8,14 +8,14 @@ namespace belnetor.Disposition.Bestand
     {
         /// <summary>
         /// Removes batches whose expiry date lies before the given date, subtracts their quantity
-        /// from BestandBasis and returns them. A batch without an expiry date counts as
-        /// DateTime.MinValue, so it is always removed.
+        /// from BestandBasis and returns them. A batch without an expiry date never expires and
+        /// stays.
         /// </summary>
         public static IEnumerable<MHDVerfallItem> ClearVerfalle(this DisBestandItem item, DateTime date)
         {
 
             var verfalle = from charge in item.Chargen
-                           where charge.Verfallsdatum.GetValueOrDefault().Date < date.Date
+                           where charge.Verfallsdatum.GetValueOrDefault(DateTime.MaxValue).Date < date.Date
                            select new MHDVerfallItem
                            {
                                Mandant = item.Mandant,
@@ -34,7 +34,7 @@ namespace belnetor.Disposition.Bestand
 
             item.BestandBasis -= verfalle.Sum(a => a.BestandVerfall);
 
-            item.Chargen.RemoveAll(a => a.Verfallsdatum.GetValueOrDefault().Date < date.Date);
+            item.Chargen.RemoveAll(a => a.Verfallsdatum.GetValueOrDefault(DateTime.MaxValue).Date < date.Date);
 
             return result;
         }
