@@ -29,5 +29,24 @@ namespace Disposition.Tests
                     conn.Query<string>("select Status from abaGeplanteAufgabenLog where TaskKey = 'DispositionDispoJob' order by ID"));
             }
         }
+
+        // TASK-03: a run that failed gives the company's lock back, so the next run (another session, the first still
+        // open) prepares again instead of skipping.
+        [Fact]
+        public void DispositionDispoJob_RunsAgainAfterFailedRun()
+        {
+            var catalog = new TaskHandlerCatalog();
+            catalog.Add(typeof(belnetor.GeplanteAufgaben.Disposition.DisModel).Assembly);
+            var file = DispoDatabase.NewFile();
+            using (var first = DispoDatabase.Open(file))
+            using (var second = DispoDatabase.Open(file))
+            {
+                Assert.IsType<NotSupportedException>(Record.Exception(() => catalog.Run("DispositionDispoJob", "IndexReorganize:=0", first, first.Id,
+                    first.MainDevice.ConnectionAdoNet.RealConnection, CancellationToken.None, null)));
+                var ex = Record.Exception(() => catalog.Run("DispositionDispoJob", "IndexReorganize:=0", second, second.Id,
+                    second.MainDevice.ConnectionAdoNet.RealConnection, CancellationToken.None, null));
+                Assert.IsType<NotSupportedException>(ex);
+            }
+        }
     }
 }
