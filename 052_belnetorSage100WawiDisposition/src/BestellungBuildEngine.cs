@@ -224,7 +224,7 @@ namespace belnetor.Sage100.Wawi.Disposition
 			// zero.
 			if (standort.Artikel.Exists(a => a.Artikelnummer == item.Artikelnummer && a.AuspraegungID == item.AuspraegungID && a.PlatzID > 0))
 			{
-				StandortArtikel standortArtikel = standort.Artikel.FirstOrDefault(a => a.Artikelnummer == item.Artikelnummer && a.AuspraegungID == item.AuspraegungID);
+				StandortArtikel standortArtikel = standort.Artikel.FirstOrDefault(a => a.Artikelnummer == item.Artikelnummer && a.AuspraegungID == item.AuspraegungID && a.PlatzID > 0);
 				string platzRef = LagerData.LagerplatzToKurzbezeichnung(Man, standortArtikel.PlatzID.GetValueOrDefault());
 				belegPosition.SetLagerplatz(standortArtikel.PlatzID.GetValueOrDefault(), platzRef);
 			}
