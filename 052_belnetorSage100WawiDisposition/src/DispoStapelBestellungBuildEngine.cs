@@ -167,10 +167,10 @@ namespace belnetor.Sage100.Wawi.Disposition
             pos.MengeBasis = mengeBasis;
             pos.RefreshMenge(true, 0);
             // A storage location is set only when the site lists this article and variant with a
-            // positive location id; the lookup below takes the first matching entry.
+            // positive location id; the lookup below takes the first such entry.
             if (standort.Artikel.Exists(a => a.Artikelnummer == dispopos.Artikelnummer && a.AuspraegungID == dispopos.AuspraegungId && a.PlatzID > 0))
             {
-                StandortArtikel standortArt = standort.Artikel.FirstOrDefault(a => a.Artikelnummer == dispopos.Artikelnummer && a.AuspraegungID == dispopos.AuspraegungId);
+                StandortArtikel standortArt = standort.Artikel.FirstOrDefault(a => a.Artikelnummer == dispopos.Artikelnummer && a.AuspraegungID == dispopos.AuspraegungId && a.PlatzID > 0);
                 string lagerplatzKbz = LagerData.LagerplatzToKurzbezeichnung(_mandant, standortArt.PlatzID.GetValueOrDefault());
                 pos.SetLagerplatz(standortArt.PlatzID.GetValueOrDefault(), lagerplatzKbz);
             }
