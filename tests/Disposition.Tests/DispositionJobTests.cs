@@ -141,5 +141,22 @@ namespace Disposition.Tests
                     DispoKonstanten.Security.SecurityApps.Unknown, true, new ApplicationStateInfo()));
             }
         }
+
+        // DISPO-07: a sales plan of two articles: each target month takes the same month of the year before of its own
+        // article times the growth factor (052 AbsatzplanManager).
+        [Fact]
+        public void AbsatzplanManager_GrowthPerArticle()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute(@"insert into ELBELORArtikelplanungPositionen (Mandant, PlanPosID, PlanID, Artikelnummer, AuspraegungID, Datum, MengeBasis0, MengeBasis1)
+                               values (1, 7105, 71, 'D-300', 0, '2026-01-05', 1000, 0), (1, 7106, 71, 'D-300', 0, '2026-02-02', 900, 0),
+                                      (1, 7107, 71, 'D-300', 0, '2027-01-04', 10, 0), (1, 7108, 71, 'D-300', 0, '2027-02-01', 20, 0)");
+                new belnetor.Sage100.Wawi.Disposition.BusinessLogic.AbsatzplanManager(man).CalculateAbsatzplan(71, "P-BROT", 1.1m, new DateTime(2027, 1, 1));
+                var mengen = conn.Query<decimal>("select MengeBasis0 from ELBELORArtikelplanungPositionen where PlanID = 71 order by PlanPosID").ToArray();
+                Assert.Equal(new[] { 200m, 180m, 220m, 198m, 1000m, 900m, 1100m, 990m }, mengen);
+            }
+        }
     }
 }
