@@ -181,7 +181,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                     {
                         // The result is a multiple of UmrechnungsfaktorVPEK. The EK quantity is
                         // recomputed from the rounded base quantity on the next line.
-                        posDc.MengeBasis = Math.Ceiling((posDc.MengeBasis + posDc.UmrechnungsfaktorVPEK - 1) / posDc.UmrechnungsfaktorVPEK) * posDc.UmrechnungsfaktorVPEK;
+                        posDc.MengeBasis = Math.Ceiling(posDc.MengeBasis / posDc.UmrechnungsfaktorVPEK) * posDc.UmrechnungsfaktorVPEK;
                         posDc.MengeEK = posDc.MengeBasis / posDc.UmrechnungsfaktorEK;
                     }
                 }
