@@ -406,6 +406,7 @@ namespace belnetor.OfficeLine.Wawi.Reservierungen.Mde.Helpers
 
                 if (
                     addSeriennummern &&
+                    r.Seriennummer != null &&
                     !r.Seriennummer.StartsWith("EK:") &&
                     !r.Seriennummer.StartsWith("PPS:"))
                     AddReservierungenSeriennummer(r, mdePosRef);
