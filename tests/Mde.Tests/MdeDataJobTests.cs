@@ -32,6 +32,39 @@ namespace Mde.Tests
             }
         }
 
+        // MDE-01: saving a read document again replaces its picture and position carrier rows instead of adding a
+        // second copy; two references of one position to the same target position, told apart by their sub-position,
+        // keep their own ERP position and processed quantity when written back.
+        [Fact]
+        public void Save_And_UpdateReferenzen_KeepRowsApart()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection;
+                MdeBelegeData.Save(conn, null, MdeBelegeData.Get(conn, null, 1, 7, "MDE01", Wareneingang, TableMode.Standard), TableMode.Standard);
+                Assert.Equal(1L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeBelegeBilder WHERE MdeBelID = " + Wareneingang)));
+                Assert.Equal(1L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM abaMdeBelegePositionenLadungstraeger WHERE MdeBelID = " + Wareneingang)));
+
+                MdeDatabase.Scalar(man, "INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, Referenznummer, IstVerarbeitet) " +
+                    "VALUES (1, 7, " + Wareneingang + ", 1, 101, 1, 'MDE01', 3, 3, 0, 4711, '4711', 0)");
+                var refs = MdeBelegeData.Get(conn, null, 1, 7, "MDE01", Wareneingang, TableMode.Standard).Positionen.Single(p => p.MdeBelPosID == 1).Referenzen;
+                Assert.Equal(2, refs.Count);
+                foreach (var r in refs)
+                {
+                    r.BelPosIdELBELOR = 500 + r.ReferenzBelPosStID;
+                    r.MengeVerarbeitet = r.Menge;
+                }
+                MdeBelegePositionenReferenzData.UpdateBelegResults(conn, null, refs);
+                MdeBelegePositionenReferenzData.UpdateBelegStatusMengeVerarbeitet(conn, null, refs);
+                foreach (var (st, belPosId, menge) in new[] { (0, 500L, 5m), (1, 501L, 3m) })
+                {
+                    var where = " FROM abaMdeBelegePositionenReferenz WHERE MdeBelID = " + Wareneingang + " AND MdeBelPosID = 1 AND ReferenzBelPosStID = " + st;
+                    Assert.Equal(belPosId, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT BelPosIdELBELOR" + where)));
+                    Assert.Equal(menge, Convert.ToDecimal(MdeDatabase.Scalar(man, "SELECT MengeVerarbeitet" + where)));
+                }
+            }
+        }
+
         // MDE-01 (rule): reading without a machine takes the header's machine for the positions, pictures and carriers;
         // a document without a workstation reads as "<alle>"; the target document is found by the captured one.
         [Fact]
