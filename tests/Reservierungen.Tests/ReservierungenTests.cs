@@ -125,6 +125,27 @@ namespace Reservierungen.Tests
             Assert.Equal(new[] { "True", "False", "True", "False", "True", "False" }, results);
         }
 
+        // RES-06: a call with only the article (the account may be left out) answers by the article's flag, and the
+        // entry mode is answered with only the entry type given; neither call is cancelled.
+        [Fact]
+        public void MacrosGetBelegartReservierung_PartialParameters()
+        {
+            var db = NewDatabase();
+            HostSession.Seed(db, new[] { "res-modus-seed.sql" }.Select(f => Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", f)).ToArray());
+            var output = new StringWriter();
+            var stdout = Console.Out;
+            Console.SetOut(output);
+            try
+            {
+                Assert.Equal(0, Run(db, "macro", "MacroGetBelegartReservierungModus", "_Erfassungsart=4000", "_BelegKennzeichen=VAR", "_Artikelnummer=L-RES"));
+                Assert.Equal(0, Run(db, "macro", "MacroGetBelegartReservierungErfassungModus", "_Erfassungsart=4000"));
+            }
+            finally { Console.SetOut(stdout); }
+            var text = output.ToString();
+            Assert.Contains("_MitReservierung = True", text);
+            Assert.Contains("_ReservierungErfassungModus = 0", text);
+        }
+
         // RES-07: the macro deletes one reservation through the host runner; a second call finds none.
         [Fact]
         public void MacroReservierungLoeschen_DeletesOnce()
