@@ -137,7 +137,7 @@ namespace Core.Tests
             TraceLog.LogError("Beleg {0} gesperrt", 4711);
             var lines = Renlarex.Core.Logging.LogManager.Lines;
             Assert.Contains(lines, l => l.Contains("Information") && l.EndsWith("Lager L1 leer"));
-            Assert.Contains(lines, l => l.Contains("Sage100.Integration") && l.EndsWith("Beleg 0 gesperrt"));
+            Assert.Contains(lines, l => l.Contains("Sage100.Integration") && l.EndsWith("Beleg 4711 gesperrt"));
         }
 
         // CORE-01: LicValid answers true as written; the licence itself is refused without a valid licence.
