@@ -99,6 +99,21 @@ namespace Telrirel.Tests
             }
         }
 
+        // CORE-24: closing a process position removes its reservation in the own company only; company 2's reservation
+        // on the same position ids stays.
+        [Fact]
+        public void Vorgang_CloseKeepsOtherCompanysReservation()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seed)))
+            {
+                man.MainDevice.Execute("insert into ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Menge, MengeBasis) values (2, 1, 101, 11, '1', 1, 'A-100', 0, 36, 36)");
+                man.MainDevice.Execute("insert into ELBELORDispoArtikel (Mandant, Artikelnummer, AuspraegungID, BelPosID, VorPosID, Type, Menge) values (1, 'A-100', 0, 101, 11, 1, 36), (2, 'A-100', 0, 101, 11, 1, 36)");
+                TelrirelVorgangData.VorgangPositionenErledigen(man, new[] { 11 }, Erfassungsart.Verkauf);
+                Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from ELBELORDispoArtikel where Mandant = 1"));
+                Assert.Equal(1, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from ELBELORDispoArtikel where Mandant = 2"));
+            }
+        }
+
         // CORE-25: documents that refer to a document, a document's chain of predecessors, by number, and the document itself.
         [Fact]
         public void BelegLookups()
@@ -146,6 +161,23 @@ namespace Telrirel.Tests
                 pos.CalculateBetrag(man);
                 Assert.Equal(25m, pos.Gesamtpreis);
                 Assert.Equal(22.5m, pos.GesamtpreisIntern);
+            }
+        }
+
+        // CORE-27: with the stack's pack-size flag the quantity is rounded up to whole packs: 10 pieces in packs of 6 are 12.
+        [Fact]
+        public void DispoStapelPosition_GebindeRundetAuf()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seed)))
+            {
+                var stapel = man.MainDevice.Entities.Dispostapel.Create("DS1", 0, man.Id);
+                stapel.Gebindefaktor = true;
+                var pos = man.MainDevice.Entities.DispostapelPositionen.Create(1, man.Id);
+                pos.WKz = "EUR";
+                pos.SetArtikel(man, stapel, "", "A-100", 0);
+                pos.MengeEKGebinde = 6;
+                pos.SetMengeBasis(stapel, 10);
+                Assert.Equal(12m, pos.Menge);
             }
         }
 
