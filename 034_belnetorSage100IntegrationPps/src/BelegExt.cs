@@ -30,7 +30,7 @@ namespace belnetor.Sage100.Integration.Pps
             if (artikelItem == null) return null;
 
             return new MengenCalculator(artikelItem.Basismengeneinheit, 
-                artikelItem.DezimalstellenBasis, "unknown",
+                artikelItem.DezimalstellenBasis, artikelItem.Lagermengeneinheit,
                 artikelItem.UmrechnungsFaktorLME, artikelItem.DezimalstellenLager,
                 artikelItem.Verkaufsmengeneinheit, artikelItem.UmrechnungsfaktorVK,
                 artikelItem.DezimalstellenVK,
