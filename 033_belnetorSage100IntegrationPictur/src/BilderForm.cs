@@ -78,6 +78,7 @@ namespace belnetor.Sage100.Integration.Picture.Forms
             // image's lifetime.
             MemoryStream ms = new MemoryStream(BilderCollection.FirstOrDefault().Picture);
             Image img = Image.FromStream(ms);
+            gridImages.Add(img);
 
             PictureBox pictureBox = new PictureBox
             {
