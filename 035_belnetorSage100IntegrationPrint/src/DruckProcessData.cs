@@ -28,7 +28,7 @@ namespace belnetor.Sage100.Integration.Print
         {
             // Client 0 rows count alongside the own client; ascending order makes a client 0 row
             // win when both carry this TAN.
-            string quest = @"SELECT TAN, @Mandant AS Mandant, @Typ AS Typ, Bezeichnung, Variante FROM ELBELORDruckprozesse2 WITH(ReadUnCommitted) WHERE Mandant IN (0, @Mandant) AND Typ = @Typ AND TAN = @TAN ORDER BY Mandant";
+            string quest = @"SELECT TAN, @Mandant AS Mandant, @Typ AS Typ, Bezeichnung, Variante FROM ELBELORDruckprozesse2 WITH(ReadUnCommitted) WHERE Mandant IN (0, @Mandant) AND Typ = @Typ AND TAN = @TAN ORDER BY ELBELORDruckprozesse2.Mandant";
             var result = man.MainDevice.QueryFirstOrDefault<DruckProcess>(quest, new
             {
                 Mandant = man.Id,
