@@ -2,6 +2,7 @@
 // builder of external manufacturing. A delivering purchase document (entry type 4100, its code among the delivering
 // codes of company properties 250202402/250202403) completes the production order of each article position
 // (Tools.GetFaBeleg) with the delivered base quantity through 034's total completion (GesamtFm).
+using System;
 using System.Collections.Generic;
 using System.Linq;
 using belnetor.Sage100.Integration.Pps;
@@ -15,9 +16,14 @@ namespace belnetor.Sage100.Pps.Fremdfertigung.Builders
 
         protected override void Preparing()
         {
-            var kennzeichen = Beleg.Kennzeichen.ToLower();
+            // The document code must equal, case-insensitively, one code of a configured list; an
+            // empty or missing document code matches no list.
+            bool InListe(string liste) => !string.IsNullOrWhiteSpace(Beleg.Kennzeichen)
+                && new string((liste ?? string.Empty).Select(c => char.IsLetterOrDigit(c) ? c : ' ').ToArray())
+                    .Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)
+                    .Any(k => string.Equals(k, Beleg.Kennzeichen.Trim(), StringComparison.OrdinalIgnoreCase));
             if ((int)Beleg.Erfassungsart != 4100
-                || !BelegKennzeichenLiefernd.ToLower().Contains(kennzeichen) && !BelegKennzeichenLieferndOhneMek.ToLower().Contains(kennzeichen)
+                || !InListe(BelegKennzeichenLiefernd) && !InListe(BelegKennzeichenLieferndOhneMek)
                 || !Validate() || !LicenseValid())
                 return;
 
