@@ -63,6 +63,21 @@ namespace Pps.Tests
             Assert.Equal(10m, TestHost.Scalar<decimal>(db, "select sum(Menge) from ELBELORPpsRueckmeldungen where BelID = 1001 and BelPosID = 2002"));
         }
 
+        // CORE-39: with completion booked as finished goods, the finished-goods record books the order's open quantity
+        // (10 to make, none made yet), not the 3 reported.
+        [Fact]
+        public void GesamtRueckmeldung_FertigmeldungOffeneMenge()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seeds)))
+            {
+                var gesamtFm = new GesamtFm(man);
+                gesamtFm.Config.MaterialZugangArt = Rueckmeldung.MaterialZugangArten.Lagerfertig;
+                gesamtFm.Config.MaterialZeitBuchungsArt = GesamtRueckmeldung.MaterialZeitBuchungsArten.Fertigmeldung;
+                gesamtFm.Prepare(new FaBelegManager().GetFaBeleg(man, 1001), 3);
+                Assert.Equal(10m, gesamtFm.Rueckmeldungen.Where(r => r.RueckmeldungTyp == 6).Sum(r => r.Menge));
+            }
+        }
+
         // CORE-40: the released resource variant of an article, its resource positions, and the order positions by work step.
         [Fact]
         public void Ressourcen_Lookups()
@@ -90,14 +105,17 @@ namespace Pps.Tests
                     rm.RueckmeldungsHandle = 77;
                     // the readjustment flag, as 015's material usage writes it to the stored row (VMDE-08)
                     man.MainDevice.Execute("insert into abaPpsRueckmeldungenUserFields (Mandant, RueckmeldungID, BatchID, USER_Nachstellung) values (1, 77, @b, -1)", new { b = rm.BatchHandle });
+                    // the row of another batch of the same feedback is kept on the update
+                    man.MainDevice.Execute("insert into abaPpsRueckmeldungenUserFields (Mandant, RueckmeldungID, BatchID, USER_Nachstellung) values (1, 77, @b, 0)", new { b = rm.BatchHandle + 1 });
                     rm.SetErfassungsTyp(man, RmErfassungsTyp.Retrograd);
                     rm.SetBatchId(man, 9);
                     var bag = new ParameterBag();
                     bag.ObjectValues["Rueckmeldung"] = rm;
                     Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_UPDATE, new GarritixContextParameterBag(bag)));
-                    Assert.Equal("2|9|-1", man.MainDevice.QueryFirstOrDefault<string>("select USER_ErfassungsTyp || '|' || USER_BatchId || '|' || USER_Nachstellung from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
+                    Assert.Equal("2|9|-1", man.MainDevice.QueryFirstOrDefault<string>("select USER_ErfassungsTyp || '|' || USER_BatchId || '|' || USER_Nachstellung from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77 and BatchID = @b", new { b = rm.BatchHandle }));
+                    Assert.Equal(1, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77 and BatchID = @b", new { b = rm.BatchHandle + 1 }));
                     Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.PPS_RUECKMELDUNG_LOESCHEN, new GarritixContextParameterBag(bag)));
-                    Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77"));
+                    Assert.Equal(0, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from abaPpsRueckmeldungenUserFields where RueckmeldungID = 77 and BatchID = @b", new { b = rm.BatchHandle }));
                 }
             }
             finally { GarritixDefinitionManager.Clear(); }
