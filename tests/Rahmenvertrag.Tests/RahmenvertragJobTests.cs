@@ -18,19 +18,23 @@ namespace Rahmenvertrag.Tests
             Vertragsbeginn = new DateTime(2026, 1, 1), Vertragsende = new DateTime(2026, 12, 31), Aktiv = true
         };
 
-        // CORE-44: a framework contract for 200 x S-400 becomes a contract confirmation (VRV) with its text and article
-        // position and is stored with the contract; the stored contract of S-300 still covers 380 pieces for new orders.
+        // CORE-44: a framework contract for 200 x S-400 becomes a contract confirmation (VRV) with its text (the text
+        // block's document number placeholder filled in) and article position and is stored with the contract; the stored
+        // contract of S-300 still covers 380 pieces for new orders.
         [Fact]
         public void Rahmenvertrag_CreateInsertAndReferences()
         {
             var db = TestHost.NewFile(Seed);
             using (var man = TestHost.Open(db))
             {
+                man.MainDevice.Execute("insert into ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) values (1, 53502, 0, '*', 'RAHMEN')");
+                man.MainDevice.Execute("update ELBELORTextbausteine set [Text] = [Text] || ', Beleg [Rahmenvertrag - Belegnummer]' where Textbaustein = 'RAHMEN'");
                 var belege = RahmenvertragManager.CreateRahmenvertraege(man, new List<RahmenvertragItem> { Vertrag("D10000", "S-400", 200) });
                 Assert.Single(belege);
                 RahmenvertragManager.InsertBelege(man, belege, false);
                 Assert.Equal(200m, man.MainDevice.QueryFirstOrDefault<decimal>("select Rahmenmenge from ELBELORRahmenvertrag where Artikelnummer = 'S-400'"));
                 Assert.Equal(1, man.MainDevice.QueryFirstOrDefault<int>("select count(*) from KHKVKBelege where Belegkennzeichen = 'VRV' and A0Empfaenger = 'D10000'"));
+                Assert.EndsWith(", Beleg " + belege.Single().BelegnummerFormatiert, man.MainDevice.QueryFirstOrDefault<string>("select p.Langtext from KHKVKBelegePositionen p join KHKVKBelege b on b.BelID = p.BelID where b.Belegkennzeichen = 'VRV' and p.Langtext like 'RV %'"));
 
                 var refs = RahmenvertragManager.GetRahmenReferences(man, Erfassungsart.KHKVK, "D10000", "S-300", 0, new DateTime(2026, 6, 1), 450);
                 Assert.Equal(900, refs.Single().RahmenId);
