@@ -78,6 +78,25 @@ namespace Pps.Tests
             }
         }
 
+        // CORE-39 with sub-assemblies: order 1001 with sub-assembly 1002 (own production) and 1003 (another production
+        // type, which reports nothing): each record is collected once.
+        [Fact]
+        public void GesamtRueckmeldung_UnterbaugruppenEinmal()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seeds)))
+            {
+                man.MainDevice.Execute("update ELBELORPpsFaBelege set StrukturID = 5 where BelID in (1001, 1002)");
+                man.MainDevice.Execute("insert into ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, " +
+                    "Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt) " +
+                    "values (1003, 1, 5, 2026, 1003, 'P-100', 'Produkt', 'PRODUKT', 5, 5, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 2, 'FF', -1, 0, '')");
+                var gesamtFm = new GesamtFm(man) { MitUnterbaugruppenFertigmelden = true };
+                gesamtFm.Config.PpsRueckmeldungenUnterbaugruppen = GesamtFmConfig.PpsUnterbaugruppenFertigmeldung.ElbelorParameter;
+                gesamtFm.Prepare(new FaBelegManager().GetFaBeleg(man, 1001, true), 10);
+                Assert.Contains(gesamtFm.Rueckmeldungen, r => r.BelegHandle == 1002);
+                Assert.Equal(gesamtFm.Rueckmeldungen.Count, gesamtFm.Rueckmeldungen.Distinct().Count());
+            }
+        }
+
         // CORE-40: the released resource variant of an article, its resource positions, and the order positions by work step.
         [Fact]
         public void Ressourcen_Lookups()
