@@ -289,6 +289,32 @@ namespace Print.Tests
             }
         }
     
+        private class Zahlen
+        {
+            public decimal Menge { get; set; }
+            public double Gewicht { get; set; }
+        }
+
+        // 040: container values with a fractional part reach decimal and double properties unchanged, also where the
+        // culture writes a decimal comma (1.5 stays 1.5, not 15).
+        [Fact]
+        public void ContainerToObject_Nachkommastellen()
+        {
+            var old = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                var container = new Renlarex.Core.Data.DataContainer();
+                container.Fill("Menge", 1.5m);
+                container.Fill("Gewicht", 2.25d);
+                var zahlen = new Zahlen();
+                belnetor.Sage100.RealTimeData.ProxyBase.ContainerToObject(container, typeof(Zahlen).GetProperties(), zahlen, "");
+                Assert.Equal(1.5m, zahlen.Menge);
+                Assert.Equal(2.25d, zahlen.Gewicht);
+            }
+            finally { System.Threading.Thread.CurrentThread.CurrentCulture = old; }
+        }
+
         // 012 export of one document: a document type whose export mode is "no export" counts as done without printing;
         // with "always" the export reads the extended print settings (012's abaErwDrucksteuerungGrundlagen; no row here)
         // and reports failure.
