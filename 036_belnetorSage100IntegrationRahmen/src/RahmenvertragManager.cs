@@ -349,12 +349,10 @@ namespace belnetor.Sage100.Integration.Rahmenvertrag
                             items.Add(new RahmenPosRefItem() { RahmenId = rv.Id, RahmenPosId = pos.RavPosId, MengeBasis = mengeBasisRequired, Rahmenvertrag = rv, RahmenvertragPosition = pos });
                             return items;
                         }
-                        else
+                        else if (rvAmount > 0)
                         {
                             // get the current open rv position (not delivered), update the required menge, and proceed with the next RV if required
                             items.Add(new RahmenPosRefItem() { RahmenId = rv.Id, RahmenPosId = pos.RavPosId, MengeBasis = rvAmount, Rahmenvertrag = rv, RahmenvertragPosition = pos });
-                            // A position with nothing open adds a zero or negative share, and a
-                            // negative share raises the quantity still required.
                             mengeBasisRequired -= rvAmount;
                         }
                     }
