@@ -70,6 +70,21 @@ namespace Chargenkosten.Tests
             }
         }
 
+        // CHK-01 after CHK-05: the purchase recalculation gave CH-1 its additional costs (0.625 per unit); saving the
+        // delivery-note position keeps them in the batch and in its price: 0.50 + 0.625 = 1.125.
+        [Fact]
+        public void BelegPosSave_KeepsTheBatchsAdditionalCosts()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "macro", "CalculateChargenkosten", "EinkaufKalkulation=true", "EinkaufBelegjahrVon=2026", "EinkaufBelegjahrBis=2026"));
+            Assert.Equal(0, Run(db, "garritix", "BelegPos_Save", "BelID=2", "Erfassungsart=VK", "Position=1"));
+            using (var man = HostSession.Open(db))
+            {
+                Assert.Equal(0.625m, Charge(man, "CH-1", "USER_Zusatzkosten"));
+                Assert.Equal(1.125m, Charge(man, "CH-1", "USER_EK"));
+            }
+        }
+
         // CHK-02: after the sales prices are calculated, the position's mean purchase price comes from its batch's sales
         // cost price (3.20 per unit, per listing unit of 12) and the gross margin is the internal total minus it.
         [Fact]
@@ -182,6 +197,20 @@ namespace Chargenkosten.Tests
                 Assert.Equal(10m, c.QueryFirst<decimal>("SELECT USER_KostenMaterial FROM ELBELORChargen WHERE Artikel = 'F-100' AND Charge = 'P-2'"));
                 Assert.Equal(50m, c.QueryFirst<decimal>("SELECT IstGesamtpreis FROM ELBELORPpsRueckmeldungen WHERE RueckmeldungID = 9012"));
             }
+        }
+
+        // CHK-04: with the batch price configured as the calculated purchase price (250201000 = 1) and the PPS costing
+        // not on the average purchase price, saving FA 5002 writes the order's unit price (10.00) into that field of F-100.
+        [Fact]
+        public void FaSaveBeleg_SetsTheConfiguredPriceOfTheMadeArticle()
+        {
+            var db = NewFaDatabase();
+            using (var man = HostSession.Open(db))
+                man.MainDevice.RealConnection.Execute("INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250201000, 0, '*', '1'); "
+                    + "INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID) VALUES ('F-100', 1, 0)");
+            Assert.Equal(0, Run(db, "garritix", "FA_SaveBeleg", "FaBelID=5002"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(10m, man.MainDevice.RealConnection.QueryFirst<decimal>("SELECT KalkulatorischerEK FROM ELBELORArtikelVarianten WHERE Artikelnummer = 'F-100'"));
         }
 
         /// <summary>A company with FA 5002 and the sales lines of its batch P-2 (chk-vk-seed.sql).</summary>
