@@ -28,5 +28,21 @@ namespace Wawi3.Tests
                 Assert.Equal(5m, manager.HistoriePositionen.First().MengeEingabe);
             }
         }
+
+        // ASE-02 (the form's data service, 047): GetItem with the key "mode|account|session" prepares the history of
+        // session 7, the session named by the key's last part, not by its mode.
+        [Fact]
+        public void HistorieDataService_GetItem_PreparesTheKeysSession()
+        {
+            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ase.sql")))
+            {
+                var ds = new belnetor.Sage100.Wawi.Artikelschnellerfassung.RealTimeData.DataService.HistorieDataService();
+                ds.Initialize(man);
+                Assert.NotNull(ds.GetItem(new Renlarex.Shared.RealTimeData.Common.DataActionRequest { Key = (int)HistorieModus.InEK + "|D100|7" }).Data);
+                var manager = new HistorieManager(man, 7, HistorieModus.InEK);
+                manager.Load();
+                Assert.Equal(new[] { 8001, 6001 }, manager.HistoriePositionen.Select(p => p.Belegnummer).ToArray());
+            }
+        }
     }
 }
