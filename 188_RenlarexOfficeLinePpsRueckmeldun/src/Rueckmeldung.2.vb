@@ -363,7 +363,7 @@ Partial Public Class Rueckmeldung
       If useTransaction Then _mandant.MainDevice.GenericConnection.RollbackTransaction()
 
       If Not TypeOf (ex) Is RueckmeldungOfficeLineException Then
-        Errors.AppendError(5000, My.Resources.ErrorRueckmeldungDeleteFormat(Err(), ErrorToString))
+        Errors.AppendError(5000, My.Resources.ErrorRueckmeldungDeleteFormat(Err.Number, ErrorToString))
       ElseIf (Errors.IsEmpty()) Then
         Errors.AppendException(ex)
       End If
