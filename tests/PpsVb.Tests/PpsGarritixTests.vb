@@ -49,6 +49,26 @@ Public Class PpsGarritixTests
         End Using
     End Sub
 
+    ' VPAL-18 (active batch): a withdrawal of a batch-managed article spread over two bins (6 + 4) takes the work place's
+    ' active batch on each bin with that bin's quantity, not the whole 10 twice.
+    <Fact>
+    Public Sub ActiveBatchTakesEachBinsQuantity()
+        Using man = Open(_file)
+            Execute(man, "INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, DezimalstellenBasis, Lagermengeneinheit, DezimalstellenLager, UmrechnungsFaktorLME, Lagerfuehrung, Lagerplatzzuordnung, Chargenpflicht, Nachweispflicht, PlatzID, Entnahmeverfahren, Aktiv, IstFertigungsartikel) VALUES ('C-300', 1, 'Chargenmaterial', 'CHARGE', 'Stk', 2, 'Stk', 2, 1, -1, -1, 1, 0, 1, '', -1, 0)")
+            Execute(man, "INSERT INTO abaAktiveChargen (RecordId, Mandant, Arbeitsplatz, Artikelnummer, AuspraegungID, Charge, BeginnDatum) VALUES (1, 1, 'AP1', 'C-300', 0, 'CH-7', '2026-12-01')")
+            Dim rm = Feedback(man, 10D)
+            rm.Artikelnummer = "C-300"
+            rm.Arbeitsplatznummer = "AP1"
+            rm.Lagerplaetze = New Renlarex.OfficeLine.Wawi.LagerEngine.LagerPositionCollection
+            rm.Lagerplaetze.Add(New Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition With {.PlatzHandle = 1, .Menge = 6D, .MengeBasis = 6D}, "1")
+            rm.Lagerplaetze.Add(New Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition With {.PlatzHandle = 2, .Menge = 4D, .MengeBasis = 4D}, "2")
+            Dim bag As New ParameterBag()
+            bag.ObjectValues("Rueckmeldung") = rm
+            Assert.True(man.ExecuteGARRITIX(GarritixDefinitionManager.GarritixListId.Rueckmeldungen_Before_Saving, New GarritixContextParameterBag(bag)))
+            Assert.Equal({"CH-7:6", "CH-7:4"}, rm.Lagerplaetze.Cast(Of Renlarex.OfficeLine.Wawi.LagerEngine.LagerPosition)().Select(Function(l) String.Join(",", l.ChargenCollection.Cast(Of Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag)().Select(Function(c) c.Charge & ":" & CInt(c.Menge)))).ToArray())
+        End Using
+    End Sub
+
     ' VPAL-19: saving a locked production order is refused with the lock's message.
     <Fact>
     Public Sub LockedOrderIsNotSaved()
