@@ -48,6 +48,24 @@ Public Class RueckmeldungJobTests
         End Using
     End Sub
 
+    ' VPPS-10 (record): the split definition of P-100 changed after a feedback was booked (now P-100B at 1 and M-200 at
+    ' 3): the feedback still loads, the booked P-100A moving to the first free index.
+    <Fact>
+    Public Sub Fertigmeldung_LoadsAfterSplitDefinitionChanged()
+        Using man = TestDatabase.Open()
+            Dim rm = Fertigmeldung(man, 4D)
+            Assert.True(rm.Save(True, True, False), rm.Errors.GetDescriptionSummary())
+            Scalar(man, "DELETE FROM ELBELORPpsArtikelSplit WHERE ArtikelnummerSplit = 'P-100A'")
+            Scalar(man, "UPDATE ELBELORPpsArtikelSplit SET SplitIndex = 1 WHERE ArtikelnummerSplit = 'P-100B'")
+            Scalar(man, "INSERT INTO ELBELORPpsArtikelSplit (ArtikelnummerQuelle, Mandant, AuspraegungIDQuelle, SplitIndex, ArtikelnummerSplit, AuspraegungIDSplit) VALUES ('P-100', 1, 0, 3, 'M-200', 0)")
+
+            Dim geladen As New Rueckmeldung
+            geladen.Init(man)
+            Assert.True(geladen.Load(rm.RueckmeldungsHandle, 0))
+            Assert.Equal({"1:P-100B:0", "2:P-100B:0", "3:M-200:0", "4:P-100A:4"}, geladen.Split.Positionen.Values.OrderBy(Function(p) p.SplitIndex).Select(Function(p) p.SplitIndex & ":" & p.Artikelnummer & ":" & CInt(p.Menge)).ToArray())
+        End Using
+    End Sub
+
     ' VPPS-10 (total feedback): FA 1001 finished with 10: material 2 x 10 M-200 withdrawn from HL-01, the operation
     ' MONT booked at AP1 (set-up 0:30, then 10 x 0:06), the product received on PR-01; an inactive order books nothing.
     <Fact>
