@@ -664,7 +664,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
       filename = filename.Replace("{Belegnummer}", ConversionHelper.ToString(beleg.Belegnummer));
       filename = filename.Replace("{A0Empfaenger}", ConversionHelper.ToString(beleg.A0Konto));
       filename = filename.Replace("{A0Matchcode}", ConversionHelper.ToString(beleg.A0Matchcode));
-      filename = filename.Replace("{Zeitstempel}", ConversionHelper.ToString(DateTime.Now.ToString("yyyyMMddhhmmss")));
+      filename = filename.Replace("{Zeitstempel}", ConversionHelper.ToString(DateTime.Now.ToString("yyyyMMddHHmmss")));
       // Only Einkauf maps to "EK". Every other capture type becomes "VK".
       filename = filename.Replace("{Erfassungsart}", beleg.Erfassungsart == ErfassungsArtKonstanten.Einkauf ? "EK" : "VK");
 
@@ -696,14 +696,14 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
       // Custom timestamp: everything from "{Zeitstempel:=" to the end of the string is treated as
       // the placeholder, and its final character is dropped as the closing brace. For example,
       // "Doc_{Zeitstempel:=yyyyMMdd}" uses the format "yyyyMMdd". Only the first occurrence is
-      // handled. An empty format falls back to yyyyMMddhhmmss.
+      // handled. An empty format falls back to yyyyMMddHHmmss.
       if (filename.Contains("{Zeitstempel:="))
       {
         int pos = filename.IndexOf("{Zeitstempel:=");
         string zeitstempelPlatzhalter = filename.Substring(pos, filename.Length - pos);
         pos = zeitstempelPlatzhalter.IndexOf("=") + 1;
         string format = zeitstempelPlatzhalter.Substring(pos, zeitstempelPlatzhalter.Length - pos - 1);
-        if (String.IsNullOrWhiteSpace(format)) format = "yyyyMMddhhmmss";
+        if (String.IsNullOrWhiteSpace(format)) format = "yyyyMMddHHmmss";
         filename = filename.Replace(zeitstempelPlatzhalter, ConversionHelper.ToString(DateTime.Now.ToString(format)));
       }
       return filename;

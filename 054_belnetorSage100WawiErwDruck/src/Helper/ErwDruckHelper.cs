@@ -194,8 +194,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
             text = text.Replace("{A0Empfaenger}", ConversionHelper.ToString(beleg.A0Konto));
             text = text.Replace("{Periode}", ConversionHelper.ToString(beleg.Periode));
             text = text.Replace("{A0Matchcode}", ConversionHelper.ToString(beleg.A0Matchcode));
-            // "hh" is the 12-hour clock, so 2 pm and 2 am give the same stamp.
-            text = text.Replace("{Zeitstempel}", ConversionHelper.ToString(DateTime.Now.ToString("yyyyMMddhhmmss")));
+            text = text.Replace("{Zeitstempel}", ConversionHelper.ToString(DateTime.Now.ToString("yyyyMMddHHmmss")));
             text = text.Replace("{Erfassungsart}", beleg.Erfassungsart == Erfassungsart.Bestellung ? "EK" : "VK");
 
             // The custom placeholder stays in the text when the user field is missing or empty.
