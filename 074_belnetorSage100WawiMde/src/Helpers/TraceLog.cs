@@ -29,6 +29,9 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
 
                 lock (LockObject)
                 {
+                    if (_logger != null)
+                        return _logger;
+
                     // The logging configuration must be in place before the logger is requested.
                     Bootstrap.BoostrapLogger();
 

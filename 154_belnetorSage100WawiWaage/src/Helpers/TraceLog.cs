@@ -35,6 +35,9 @@ namespace belnetor.Sage100.Wawi.Waage.Helpers
 
                 lock (LockObject)
                 {
+                    if (_logger != null)
+                        return _logger;
+
                     // Starts the suite's logging setup before the first logger is requested, so
                     // the logger uses that configuration.
                     Bootstrap.BoostrapLogger();
