@@ -135,9 +135,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.RealTimeData.Helper
                 var msg = string.Format("{0} Fehlermeldungen vorhanden.", errors.Count);
                 msg += Environment.NewLine;
                 msg += errors.GetDescriptionSummary();
-                // On this path the message severity is Warning, while the status below is still
-                // Failure.
-                result.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Warning, Message = msg, MessageCode = @"SERVERERROR", Detail = errors.GetDescriptionSummary(), StackTrace = @"" });
+                result.Messages.Add(new DataActionResultMessage { Severity = DataActionResultMessageSeverity.Error, Message = msg, MessageCode = @"SERVERERROR", Detail = errors.GetDescriptionSummary(), StackTrace = @"" });
                 result.Status = DataActionResultStatus.Failure;
             }
             else if (errors.NumberOfWarnings > 0)
