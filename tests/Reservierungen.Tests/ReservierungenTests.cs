@@ -276,5 +276,18 @@ namespace Reservierungen.Tests
                 Assert.NotEqual(string.Empty, new belnetor.Sage100.Reservierungen.RealTimeData.AppLibraryCallSecurity().Run(man, "abaReservierungenLizenzpruefungVerkauf"));
             }
         }
+
+        // RES-05: a stock issue of an article whose whole stock is reserved (10 in stock, 6 + 4 reserved) is refused.
+        [Fact]
+        public void AllowLagerbuchung_FullyReservedStockRefused()
+        {
+            using (var man = HostSession.Open(NewGxDatabase()))
+            {
+                var artikel = belnetor.Shared.Data.ArtikelData.Get(man.MainDevice.RealConnection, man.MainDevice.RealTransaction, man.Id, "A-100", true);
+                var buchung = new Renlarex.OfficeLine.Wawi.LagerEngine.LagerplatzBuchung(man, DateTime.Today, 2026) { Artikelnummer = "A-100", MengeBasis = 3, MengeLager = 3 };
+                Assert.False(ReservierungInfoDataLager.AllowLagerbuchung(man, buchung, null, artikel, 0));
+                Assert.Contains("Bestand ist reserviert!", buchung.Errors.GetDescriptionSummary());
+            }
+        }
     }
 }
