@@ -362,8 +362,8 @@ Public Class dalnoViaAnalyse
       Return oWert
     End Get
     Set(ByVal value As draroRel.abaNullableCur)
-      ' Any exception while unwrapping or assigning is caught, so a failed write gives the COM
-      ' caller no error and skips the assignment. Passing Nothing fails at bHasValue and leaves
+      ' Any exception while unwrapping or assigning is passed on, so a failed write gives the COM
+      ' caller the error and skips the assignment. Passing Nothing fails at bHasValue and leaves
       ' the stored value as it was, so to clear the value pass a wrapper whose bHasValue is False.
       ' Every nullable setter in this class follows the same pattern.
       Try
@@ -377,6 +377,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -396,6 +397,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -415,6 +417,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -429,6 +432,7 @@ Public Class dalnoViaAnalyse
       End If
     Catch ex As Exception
       Debug.Assert(True, ex.Message)
+      Throw
     End Try
   End Sub
 
@@ -451,6 +455,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -470,6 +475,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -489,6 +495,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -508,6 +515,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -527,6 +535,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
@@ -546,6 +555,7 @@ Public Class dalnoViaAnalyse
         End If
       Catch ex As Exception
         Debug.Assert(True, ex.Message)
+        Throw
       End Try
     End Set
   End Property
