@@ -193,8 +193,8 @@ Public Class abaAnalysenMerkmalKto
         End Get
         Set(ByVal Value As draroRel.abaNullableCur)
             ' Value must be the concrete Basic.Interop.abaNullableCur. Any exception in this
-            ' block, from a wrong type or a Nothing argument, is swallowed. The field then keeps
-            ' its previous value and the caller gets no error.
+            ' block, from a wrong type or a Nothing argument, is passed on. The field then keeps
+            ' its previous value and the caller gets the error.
             Try
                 Dim val As Wawi.RENROZO.Basic.Interop.abaNullableCur = CType(Value, Wawi.RENROZO.Basic.Interop.abaNullableCur)
 
@@ -208,6 +208,7 @@ Public Class abaAnalysenMerkmalKto
 
             Catch exc As Exception
                 Debug.Assert(True, exc.Message)
+                Throw
             End Try
         End Set
     End Property
@@ -215,7 +216,7 @@ Public Class abaAnalysenMerkmalKto
 
     ''' <summary>
     ''' Same rules as oNcSollwertNum: the getter never returns Nothing, and a failing assignment
-    ''' leaves the old value silently.
+    ''' leaves the old value and raises the error.
     ''' </summary>
     Public Property oNcToleranzAbsolutMaxNum() As draroRel.abaNullableCur Implements obdeDor.abaAnalysenMerkmalKto.oNcToleranzAbsolutMaxNum
         Get
@@ -241,13 +242,14 @@ Public Class abaAnalysenMerkmalKto
 
             Catch exc As Exception
                 Debug.Assert(True, exc.Message)
+                Throw
             End Try
         End Set
     End Property
 
     ''' <summary>
     ''' Same rules as oNcSollwertNum: the getter never returns Nothing, and a failing assignment
-    ''' leaves the old value silently.
+    ''' leaves the old value and raises the error.
     ''' </summary>
     Public Property oNcToleranzAbsolutMinNum() As draroRel.abaNullableCur Implements obdeDor.abaAnalysenMerkmalKto.oNcToleranzAbsolutMinNum
         Get
@@ -273,13 +275,14 @@ Public Class abaAnalysenMerkmalKto
 
             Catch exc As Exception
                 Debug.Assert(True, exc.Message)
+                Throw
             End Try
         End Set
     End Property
 
     ''' <summary>
     ''' Date counterpart of oNcSollwertNum. Value must be the concrete
-    ''' Basic.Interop.abaNullableDate, and an empty one clears the field. Any exception is swallowed
+    ''' Basic.Interop.abaNullableDate, and an empty one clears the field. Any exception is passed on
     ''' and the old value stays.
     ''' </summary>
     Public Property oNdtSollwertDate() As draroRel.abaNullableDate Implements obdeDor.abaAnalysenMerkmalKto.oNdtSollwertDate
@@ -306,6 +309,7 @@ Public Class abaAnalysenMerkmalKto
 
             Catch exc As Exception
                 Debug.Assert(True, exc.Message)
+                Throw
             End Try
         End Set
     End Property
@@ -337,6 +341,7 @@ Public Class abaAnalysenMerkmalKto
 
             Catch exc As Exception
                 Debug.Assert(True, exc.Message)
+                Throw
             End Try
         End Set
     End Property
@@ -368,6 +373,7 @@ Public Class abaAnalysenMerkmalKto
 
             Catch exc As Exception
                 Debug.Assert(True, exc.Message)
+                Throw
             End Try
         End Set
     End Property
