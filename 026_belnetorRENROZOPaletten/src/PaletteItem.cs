@@ -14,7 +14,7 @@ namespace belnetor.RENROZO.Paletten
 
         /// <summary>Values a screen keeps with the pallet between calls (not stored).</summary>
         [SqlIgnoreProperty]
-        public System.Collections.Generic.Dictionary<string, object> Parameters { get; } = new System.Collections.Generic.Dictionary<string, object>();
+        public System.Collections.Generic.Dictionary<string, object> Parameters { get; private set; } = new System.Collections.Generic.Dictionary<string, object>();
 
         public short Mandant { get; set; }
         public long Versandeinheit { get; set; }
@@ -154,6 +154,7 @@ namespace belnetor.RENROZO.Paletten
         {
             var clone = (PaletteItem)MemberwiseClone();
             clone.UserDefinedFields = UserDefinedFields.Clone();
+            clone.Parameters = new System.Collections.Generic.Dictionary<string, object>(Parameters);
             clone.Positionen = new PalettePosItemCollection();
             clone.LadungstraegerCol = new LadungstraegerCollection();
             clone.ChildPaletten = new PaletteItemCollection();
