@@ -20,18 +20,18 @@ namespace belnetor.RENROZO.Paletten
         public byte[] Timestamp { get; set; }
 
         /// <summary>
-        /// Shallow clone. Timestamp and Parameters stay shared, and only UserDefinedFields is
-        /// replaced.
+        /// Shallow clone. Timestamp stays shared; UserDefinedFields and Parameters are copied.
         /// </summary>
         public PalettePosChargeItemBase Clone()
         {
             var clone = (PalettePosChargeItemBase)MemberwiseClone();
             clone.UserDefinedFields = UserDefinedFields.Clone();
+            clone.Parameters = new Dictionary<string, object>(Parameters);
             return clone;
         }
 
         [SqlIgnoreProperty]
-        public Dictionary<string, object> Parameters { get; } = new Dictionary<string, object>();
+        public Dictionary<string, object> Parameters { get; internal set; } = new Dictionary<string, object>();
     }
 
     public class PalettePosChargeItem : PalettePosChargeItemBase
@@ -49,6 +49,7 @@ namespace belnetor.RENROZO.Paletten
         {
             var clone = (PalettePosChargeItem)MemberwiseClone();
             clone.UserDefinedFields = UserDefinedFields.Clone();
+            clone.Parameters = new Dictionary<string, object>(Parameters);
             return clone;
         }
     }
