@@ -15,17 +15,18 @@ namespace belnetor.RENROZO.Paletten
         public byte[] Timestamp { get; set; }
 
         /// <summary>
-        /// MemberwiseClone is shallow. Timestamp and the Parameters dictionary are shared with the
-        /// original, and only UserDefinedFields is replaced by the result of its own Clone.
+        /// MemberwiseClone is shallow. Timestamp is shared with the original; UserDefinedFields and
+        /// the Parameters dictionary are copied.
         /// </summary>
         public PalettePosSerienNummerItem Clone()
         {
             var clone = (PalettePosSerienNummerItem)MemberwiseClone();
             clone.UserDefinedFields = UserDefinedFields.Clone();
+            clone.Parameters = new Dictionary<string, object>(Parameters);
             return clone;
         }
 
         [SqlIgnoreProperty]
-        public Dictionary<string, object> Parameters { get; } = new Dictionary<string, object>();
+        public Dictionary<string, object> Parameters { get; private set; } = new Dictionary<string, object>();
     }
 }
