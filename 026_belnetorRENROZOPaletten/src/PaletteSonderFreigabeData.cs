@@ -22,7 +22,7 @@ namespace belnetor.RENROZO.Paletten
             // readuncommitted can return rows that other connections have not yet committed.
             // Buffered is true, so all rows are read before returning and the connection is free
             // for further commands on the same transaction.
-            var clause = $@"select * from {Table} with (readuncommitted) where Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Aktiv = -1";
+            var clause = $@"select * from {Table} with (readuncommitted) where Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Aktiv <> 0";
             return conn.Query<PaletteSonderFreigabeItem>(clause, new { Mandant = mandant, Versandeinheit = versandeinheit, BelegJahr = belegjahr }, trans, true, null, null);
         }
 
@@ -57,7 +57,7 @@ namespace belnetor.RENROZO.Paletten
         /// </summary>
         public static void ResetSonderfreigaben(IDbConnection conn, IDbTransaction trans, short mandant, long versandeinheit, short belegjahr, int[] sonderfreigaben, string benutzer)
         {
-            var clause = $@"Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Aktiv = -1 and Sonderfreigabe in @Sonderfreigaben";
+            var clause = $@"Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Aktiv <> 0 and Sonderfreigabe in @Sonderfreigaben";
             conn.Execute(
                 $"update {Table} set Aktiv = 0, StatusDatum = @StatusDatum, StatusBearbeiter = @StatusBearbeiter where {clause}",
                 new { Mandant = mandant, Versandeinheit = versandeinheit, BelegJahr = belegjahr, Sonderfreigaben = sonderfreigaben, StatusDatum = DateTime.Now, StatusBearbeiter = benutzer }, trans, null, null);
@@ -74,7 +74,7 @@ namespace belnetor.RENROZO.Paletten
         /// </summary>
         public static void ResetAllSonderfreigaben(IDbConnection conn, IDbTransaction trans, short mandant, long versandeinheit, short belegjahr, string benutzer)
         {
-            var clause = $@" Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Aktiv = -1";
+            var clause = $@" Mandant = @Mandant and Versandeinheit = @Versandeinheit and BelegJahr = @BelegJahr and Aktiv <> 0";
             conn.Execute(
                 $"update {Table} set Aktiv = 0, StatusDatum = @StatusDatum, StatusBearbeiter = @StatusBearbeiter where {clause}",
                 new { Mandant = mandant, Versandeinheit = versandeinheit, BelegJahr = belegjahr, StatusDatum = DateTime.Now, StatusBearbeiter = benutzer }, trans, null, null);
