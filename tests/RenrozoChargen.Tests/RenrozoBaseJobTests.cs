@@ -100,6 +100,27 @@ namespace RenrozoChargen.Tests
             }
         }
 
+        // RNZ-04/05: a split of the split batch C1.01 goes on at C1.2 (base without the dot); the fixed line/year/day/time
+        // number of a lot made at 13:05 is not that of one made at 01:05 the same day.
+        [Fact]
+        public void ChargeNummern_SplitOfSplitAndDayTime()
+        {
+            using (var man = RenrozoDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                var c101 = ChargeData.Get(conn, man.Id, "K-100", 0, "C1").Clone();
+                c101.Charge = "C1.01";
+                belnetor.Shared.Data.ChargeData.Insert(conn, null, new[] { c101 });
+                Assert.Equal("C1.2", ChargeData.Split(conn, null, man.Id, c101, false).Charge);
+
+                var frueh = ChargeData.Create(conn, null, man.Id, "W-200", 0, null, null, new DateTime(2026, 2, 5, 1, 5, 0));
+                var spaet = ChargeData.Create(conn, null, man.Id, "W-200", 0, null, null, new DateTime(2026, 2, 5, 13, 5, 0));
+                frueh.MaschinenNr = spaet.MaschinenNr = "7";
+                Assert.Equal("0760360105", new ChargeGenLJTU().Generate(conn, null, man.Id, null, frueh).Charge);
+                Assert.Equal("0760361305", new ChargeGenLJTU().Generate(conn, null, man.Id, null, spaet).Charge);
+            }
+        }
+
         // RNZ-06: where-used of batch C1 of K-100: built from the feedback of order 5001, it traces back to raw milk M1 and M2.
         [Fact]
         public void Wareneinsatz_TracesInputBatches()
