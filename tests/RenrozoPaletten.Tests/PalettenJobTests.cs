@@ -84,6 +84,18 @@ namespace RenrozoPaletten.Tests
             Assert.Contains(errors, e => e.Number == 4 && e.Description.Contains("4925401"));
         }
 
+        // RNZ-39: the pallet data's own SSCC-96 code (026, used by the applicator import) for a 7-digit prefix is the
+        // same 28-digit code, serial right-aligned in its 10 digits.
+        [Fact]
+        public void Rfid_Sscc96_PalettenDaten()
+        {
+            var man = PalDatabase.Open();
+            man.MainDevice.Execute("INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203946, 0, 1, 'RFID Präfix', '4012345', '*')", null);
+            var code = belnetor.RENROZO.Paletten.Data.RFID.GenerateSSCC96(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), 1, 101);
+            Assert.Equal("4925" + "4012345" + "0000000101" + "0000000", code);
+            Assert.Equal(new RFID().GetRFID_SSCC96(man, 101), code);
+        }
+
         // RNZ-36: the pallets of a stock posting are kept beside it (BuchungsID) and read back whole; a count list's pallets
         // move to the history tables when the count is taken over.
         [Fact]
