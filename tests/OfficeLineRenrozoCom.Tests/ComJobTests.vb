@@ -36,4 +36,21 @@ Public Class ComJobTests
         End Using
     End Sub
 
+    ' COM-03: a COM client counts the pallets holding a batch: one pallet holds K-100/C1, none holds C2.
+    <Fact>
+    Public Sub ComClientCountsPalletsOfBatch()
+        Using man = Open()
+            Using cmd = man.MainDevice.RealConnection.CreateCommand()
+                cmd.CommandText = "INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr) VALUES (1, 340123450000001014, 2026);" &
+                    "INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID) VALUES (1, 340123450000001014, 2026, 1, 'K-100', 0);" &
+                    "INSERT INTO abaPalettenPosChargen (Mandant, Versandeinheit, Belegjahr, StID, Charge) VALUES (1, 340123450000001014, 2026, 1, 'C1')"
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim oMan As Object = New Renlarex.OfficeLine.Interop90.Mandant(man)
+            Dim cf As Object = CreateObject("obdeDor.ChargenFunctions")
+            Assert.Equal(1, CInt(cf.glChargeCountPaletten(oMan, "K-100", 0, "C1", False, 0)))
+            Assert.Equal(0, CInt(cf.glChargeCountPaletten(oMan, "K-100", 0, "C2", False, 0)))
+        End Using
+    End Sub
+
 End Class
