@@ -81,7 +81,10 @@ namespace belnetor.RENROZO.Paletten
                 commands.ForEach(c => Dapper.SqlMapper.Execute(conn, c));
 
                 if (localTransaction)
+                {
                     trans.Commit();
+                    trans.Dispose();
+                }
 
                 // Reset after commit so the finally block does not roll back.
                 localTransaction = false;
@@ -93,7 +96,16 @@ namespace belnetor.RENROZO.Paletten
             finally
             {
                 if (localTransaction)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
             }
 
         }
