@@ -148,7 +148,11 @@ namespace belnetor.RENROZO.Paletten
                 // Speichere alles in die DB
                 commands.ForEach(c => conn.Execute(c));
 
-                if (startedTransaction) trans.Commit();
+                if (startedTransaction)
+                {
+                    trans.Commit();
+                    trans.Dispose();
+                }
                 // Reset right after commit so the finally block never rolls back a transaction
                 // that has already been committed.
                 startedTransaction = false;
@@ -161,7 +165,17 @@ namespace belnetor.RENROZO.Paletten
             {
                 // Rolls back only a transaction this method began itself; a transaction passed in
                 // by the caller is left for the caller to commit or roll back.
-                if (startedTransaction) trans.Rollback();
+                if (startedTransaction)
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
             }
         }
 
