@@ -243,9 +243,9 @@ namespace belnetor.RENROZO.Seriennummern
 			{
 				var chTemp = chNummer + i.ToString(zaehlerFormat);
 				// A candidate is taken only if neither the batch list (same article, variant and
-				// number) nor the database knows it. Under the shared rule, the database check
-				// ignores article and variant.
-				var exists = _cacheSeriennummernGenerated.Exists(f => f.Artikelnummer == artikel.Artikelnummer && f.AuspraegungId == seriennummer.AuspraegungId && f.Seriennummer == chTemp);
+				// number) nor the database knows it. Under the shared rule, both checks ignore
+				// article and variant.
+				var exists = _cacheSeriennummernGenerated.Exists(f => (seriennummerRegel == SeriennummerRegeln.Gemeinsam || (f.Artikelnummer == artikel.Artikelnummer && f.AuspraegungId == seriennummer.AuspraegungId)) && f.Seriennummer == chTemp);
 				if (exists)
 					i++;
 				else

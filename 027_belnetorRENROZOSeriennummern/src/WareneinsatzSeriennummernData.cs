@@ -54,7 +54,7 @@ public static class WareneinsatzSeriennummernData
     public static IEnumerable<WareneinsatzSeriennummernItem> GetSeriennummernWareneinsatzByRueckmeldung(IDbConnection conn, IDbTransaction trans, short manId, HashSet<int> belIds, int rueckmeldungId, WareneinsatzSeriennummerPpsRueckmeldungTyp wareneinsatzSeriennummerPpsRueckmeldungTyp)
     {
         // The cross join links every FM key with every material key that has booked quantity in
-        // the BelIDs. The rueckmeldungId filter applies only to the side chosen by the type, and
+        // the same BelID. The rueckmeldungId filter applies only to the side chosen by the type, and
         // only when it is greater than 0.
         var sql = $@"with KeyValues(Mandant, BelID, KeyValue, WEKeyValue) as 
  (
@@ -62,13 +62,13 @@ public static class WareneinsatzSeriennummernData
   from abaWareneinsatzSeriennummernDetailsFM wFM with (readuncommitted) 
  cross join 
  (
-     select wMA.KeyValue, SUM(wMA.Menge) as MengeMA from abaWareneinsatzSeriennummernDetailsMA wMA with (readuncommitted) ";
+     select wMA.BelID, wMA.KeyValue, SUM(wMA.Menge) as MengeMA from abaWareneinsatzSeriennummernDetailsMA wMA with (readuncommitted) ";
         sql += " where wMA.Mandant = @Mandant and wMA.BelID in @BelIds";
         if (wareneinsatzSeriennummerPpsRueckmeldungTyp == WareneinsatzSeriennummerPpsRueckmeldungTyp.PpsRmTypMaterial && rueckmeldungId > 0)
         {
             sql += " and wMA.RueckmeldungID = @rueckmeldungId";
         }
-        sql += $" group by wMA.KeyValue ) wMA where wFM.Mandant = @Mandant and wFM.BelId in @BelIds";
+        sql += $" group by wMA.BelID, wMA.KeyValue ) wMA where wFM.Mandant = @Mandant and wFM.BelId in @BelIds and wMA.BelID = wFM.BelID";
         if (wareneinsatzSeriennummerPpsRueckmeldungTyp == WareneinsatzSeriennummerPpsRueckmeldungTyp.PpsRmTypFertigmeldung && rueckmeldungId > 0)
         {
             sql += " and wFM.RueckmeldungID = @rueckmeldungId";
