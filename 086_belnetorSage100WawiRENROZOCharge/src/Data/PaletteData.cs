@@ -44,7 +44,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Data
                 		(SELECT STUFF(( 
                 			SELECT ',' + ps.Bezeichnung 
                 			FROM abaPalettenSonderfreigaben ps WITH(ReadUnCommitted) 
-                			WHERE ps.Aktiv = -1 
+                			WHERE ps.Aktiv <> 0 
                 			AND ps.Mandant = abaPaletten.Mandant AND ps.Versandeinheit = abaPaletten.Versandeinheit AND ps.Belegjahr = abaPaletten.Belegjahr 
                 			ORDER BY ps.StatusDatum 
                 			FOR XML PATH('') 
