@@ -113,7 +113,7 @@ namespace belnetor.RENROZO.Chargen
         {
             // ISNUMERIC drops non-numeric group keys before the cast. Sorting is on the text, so
             // "10" comes before "2".
-            string cs = "SELECT CAST(Gruppe AS int) FROM ELBELORGruppen with (readuncommitted) WHERE Mandant = @manId AND Typ = @typ AND ISNUMERIC(Gruppe) = 1 ORDER BY Gruppe";
+            string cs = "SELECT CAST(Gruppe AS int) FROM ELBELORGruppen with (readuncommitted) WHERE Mandant = @manId AND Typ = @typ AND ISNUMERIC(Gruppe) = 1 AND Gruppe NOT LIKE '%[^0-9 +-]%' ORDER BY Gruppe";
             return conn.Query<int>(cs, new { manId = manId, typ = 1250203803 }, trans, buffered: true);
         }
     }

@@ -142,7 +142,7 @@ namespace belnetor.RENROZO.Chargen
         {
             const int elbelorGruppenTypSperrgrund = 1250203802;
             // ORDER BY runs on the text column, so "10" sorts before "9".
-            var query = "SELECT CAST(Gruppe AS int) FROM ELBELORGruppen with (readuncommitted) WHERE Mandant = @manId AND Typ = @typ AND ISNUMERIC(Gruppe) = 1 ORDER BY Gruppe";
+            var query = "SELECT CAST(Gruppe AS int) FROM ELBELORGruppen with (readuncommitted) WHERE Mandant = @manId AND Typ = @typ AND ISNUMERIC(Gruppe) = 1 AND Gruppe NOT LIKE '%[^0-9 +-]%' ORDER BY Gruppe";
 
             return conn.Query<int>(query, new { manId, typ = elbelorGruppenTypSperrgrund }, trans);
         }
