@@ -74,8 +74,8 @@ namespace GeplanteAufgaben.Tests
             }
         }
 
-        // RNZ-54: the upload job goes through the pending exports, but its request has no address (the portal URL it
-        // builds is never set), so nothing leaves the machine and the export stays pending without a status.
+        // RNZ-54: the upload job goes through the pending exports and sends each to the portal address, which cannot be
+        // reached here, so the export stays pending without a status.
         [Fact]
         public void Upload_job_leaves_the_export_pending()
         {
