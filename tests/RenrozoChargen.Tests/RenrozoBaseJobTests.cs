@@ -154,6 +154,20 @@ namespace RenrozoChargen.Tests
             }
         }
 
+        // RNZ-11: a placeholder mask with a counter gives distinct numbers in one call: OF-001 and OF-002.
+        [Fact]
+        public void SeriennummerGenerator_PlatzhalterZaehler()
+        {
+            using (var man = RenrozoDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                man.MainDevice.Execute("update ELBELORArtikel set USER_SeriennummerRegel = 2, USER_SeriennummerSonderregel = 'OF-{Zaehler3}' where Mandant = 1 and Artikelnummer = 'S-400'");
+                var artikel = belnetor.Shared.Data.ArtikelData.Get(conn, null, man.Id, "S-400", false);
+                var nummern = SeriennummerGeneratorsFactory.GenerateSeriennummern(conn, null, artikel, 0, 2).Select(n => n.Seriennummer).ToList();
+                Assert.Equal(new[] { "OF-001", "OF-002" }, nummern);
+            }
+        }
+
         // RNZ-12: serial data: read, release status, split.
         [Fact]
         public void SeriennummerData_StatusAndSplit()
