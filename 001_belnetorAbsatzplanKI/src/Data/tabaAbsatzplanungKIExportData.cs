@@ -53,7 +53,10 @@ namespace belnetor.AbsatzplanKI.Data
                 }
 
                 if (transBegun)
+                {
                     trans.Commit();
+                    trans.Dispose();
+                }
 
                 // Cleared after commit so the finally block does not roll back a committed
                 // transaction. If anything throws first, the flag is still set and the finally
@@ -67,7 +70,16 @@ namespace belnetor.AbsatzplanKI.Data
             finally
             {
                 if (transBegun)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
             }
         }
 
