@@ -80,7 +80,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
                 sqlList.ForEach(e => conn.Execute(e));
 
                 if (doTransaction)
+                {
                     trans.Commit();
+                    trans.Dispose();
+                }
 
                 // Cleared after the commit so the finally block rolls back only when an exception
                 // skipped this line, and only when this method opened the transaction.
@@ -89,7 +92,16 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
             finally
             {
                 if (doTransaction)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
             }
 		}
 
@@ -140,14 +152,26 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
 
 
                 if (doTransaction)
+                {
                     trans.Commit();
+                    trans.Dispose();
+                }
 
                 doTransaction = false;
             }
             finally
             {
                 if (doTransaction)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
             }
         }
 
