@@ -316,7 +316,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                 // each definition runs once for its single parameter set.
                 listCommDef.ForEach(c => conn.Execute(c));
 
-                if (transLocal) trans.Commit();
+                if (transLocal)
+                {
+                    trans.Commit();
+                    trans.Dispose();
+                }
                 // The flag is cleared after a commit, and also when the transaction came from
                 // outside, so the finally block never rolls back a transaction it does not own.
                 transLocal = false;
@@ -325,7 +329,14 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
             {
                 if (transLocal)
                 {
-                    trans.Rollback();
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
                     transLocal = false;
                 }
 
@@ -357,14 +368,25 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 
                 listCommDef.ForEach(c => conn.Execute(c));
 
-                if (transLocal) trans.Commit();
+                if (transLocal)
+                {
+                    trans.Commit();
+                    trans.Dispose();
+                }
                 transLocal = false;
             }
             finally
             {
                 if (transLocal)
                 {
-                    trans.Rollback();
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
                     transLocal = false;
                 }
             }
@@ -392,14 +414,25 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 
                 listCommDef.ForEach(c => conn.Execute(c));
 
-                if (transLocal) trans.Commit();
+                if (transLocal)
+                {
+                    trans.Commit();
+                    trans.Dispose();
+                }
                 transLocal = false;
             }
             finally
             {
                 if (transLocal)
                 {
-                    trans.Rollback();
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
                     transLocal = false;
                 }
             }
@@ -427,14 +460,25 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 
                 listCommDef.ForEach(c => conn.Execute(c));
 
-                if (transLocal) trans.Commit();
+                if (transLocal)
+                {
+                    trans.Commit();
+                    trans.Dispose();
+                }
                 transLocal = false;
             }
             finally
             {
                 if (transLocal)
                 {
-                    trans.Rollback();
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
                     transLocal = false;
                 }
             }
