@@ -207,6 +207,8 @@ namespace belnetor.Mde.Next.Data
 
 
                 trans.Commit();
+                if (needDispose)
+                    trans.Dispose();
                 // Cleared after the commit so the finally block never rolls back a committed
                 // transaction.
                 needDispose = false;
@@ -221,8 +223,14 @@ namespace belnetor.Mde.Next.Data
             {
                 if(needDispose)
                 {
-                    if (trans != null)
+                    try
+                    {
                         trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
                 }
             }
         }
@@ -359,7 +367,8 @@ namespace belnetor.Mde.Next.Data
 
             // Without a caller transaction one is started here. The commit below applies either
             // way.
-            if (trans == null)
+            var ownTrans = trans == null;
+            if (ownTrans)
                 trans = conn.BeginTransaction();
 
             MdebelegeBuilderData.Insert(conn, trans, bilder);
@@ -373,6 +382,8 @@ namespace belnetor.Mde.Next.Data
             conn.Insert(palettenCollies, trans);
 
             trans.Commit();
+            if (ownTrans)
+                trans.Dispose();
             conn.Close();
         }
 
@@ -381,7 +392,8 @@ namespace belnetor.Mde.Next.Data
             if (conn.State != ConnectionState.Open)
                 conn.Open();
 
-            if (trans == null)
+            var ownTrans = trans == null;
+            if (ownTrans)
                 trans = conn.BeginTransaction();
 
             // Deletion runs on the same transaction that InsertPositions later commits, so removal
@@ -389,6 +401,8 @@ namespace belnetor.Mde.Next.Data
             DeletePositions(conn, trans, items);
             // InsertPositions commits the transaction and closes the connection
             InsertPositions(conn, trans, items);
+            if (ownTrans)
+                trans.Dispose();
         }
 
         public static IEnumerable<MdeBelegListItem> GetIVBelegeHeaders(IDbConnection conn, IDbTransaction trans, short manId, string mdeBelegkennzeichen, string standort)
