@@ -68,6 +68,7 @@ namespace belnetor.Mde.Next.Data
                 if (commit)
                 {
                     trans.Commit();
+                    trans.Dispose();
                     commit = false;
                 }
             }
@@ -78,7 +79,16 @@ namespace belnetor.Mde.Next.Data
             finally
             {
                 if (commit)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
                 conn.Close();
             }
         }
