@@ -161,6 +161,10 @@ namespace belnetor.MdeNext.Data
                 // With a transaction passed in by the caller, this commits the caller's
                 // transaction too, and the connection is closed as well.
                 trans.Commit();
+                if (selftrans)
+                {
+                    trans.Dispose();
+                }
 
                 // Cleared after the commit so that the finally block does not roll back a
                 // transaction that has already been committed.
@@ -172,7 +176,14 @@ namespace belnetor.MdeNext.Data
             {
                 if (selftrans)
                 {
-                    trans.Rollback();
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
                 }
             }
         }
@@ -394,7 +405,8 @@ namespace belnetor.MdeNext.Data
                 conn.Open();
             }
 
-            if (trans == null)
+            var ownTrans = trans == null;
+            if (ownTrans)
             {
                 trans = conn.BeginTransaction();
             }
@@ -414,6 +426,10 @@ namespace belnetor.MdeNext.Data
             // The transaction is committed here even when the caller passed it in, and the
             // connection is closed afterwards.
             trans.Commit();
+            if (ownTrans)
+            {
+                trans.Dispose();
+            }
 
             conn.Close();
         }
@@ -449,7 +465,8 @@ namespace belnetor.MdeNext.Data
                 conn.Open();
             }
 
-            if (trans == null)
+            var ownTrans = trans == null;
+            if (ownTrans)
             {
                 trans = conn.BeginTransaction();
             }
@@ -458,6 +475,10 @@ namespace belnetor.MdeNext.Data
             // must give the same positions both times.
             DeletePositions(conn, trans, items);
             InsertPositions(conn, trans, items);
+            if (ownTrans)
+            {
+                trans.Dispose();
+            }
 
             conn.Close();
         }
