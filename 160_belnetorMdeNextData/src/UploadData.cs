@@ -84,6 +84,7 @@ namespace belnetor.MdeNext.Data
                 if (closeTrans)
                 {
                     trans.Commit();
+                    trans.Dispose();
                     // Reset after commit so the finally block does not roll back a committed
                     // transaction.
                     closeTrans = false;
@@ -97,7 +98,16 @@ namespace belnetor.MdeNext.Data
             {
                 // Reached with closeTrans still set only when something failed before the commit.
                 if (closeTrans)
-                    trans.Rollback();
+                {
+                    try
+                    {
+                        trans.Rollback();
+                    }
+                    finally
+                    {
+                        trans.Dispose();
+                    }
+                }
 
                 conn.Close();
             }
