@@ -12,6 +12,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung
 {
     public static class BasicFunctions
     {
+        private static readonly Random ConnIdRandom = new Random();
+        private static readonly object ConnIdRandomLock = new object();
 
         #region Lizenzprüfung
 
@@ -118,13 +120,13 @@ namespace belnetor.Sage100.Wawi.Etikettierung
         }
 
 		/// <summary>
-		/// Keeps a given id; 0 is replaced by a random id from 1 to 998.
+		/// Keeps a given id; 0 is replaced by a random id from 1 to 998, drawn from one shared generator.
 		/// </summary>
 		public static int GetConnId(int connId = 0)
         {
-            Random rnd = new Random();
             if (connId == 0)
-                return rnd.Next(1, 999);
+                lock (ConnIdRandomLock)
+                    return ConnIdRandom.Next(1, 999);
             else
                 return connId;
         }
