@@ -24,6 +24,8 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
 {
     public static class ReservierungsFunctions
     {
+        private static readonly Random ErfassungsKeyRandom = new Random();
+        private static readonly object ErfassungsKeyRandomLock = new object();
         private const int REG_AenderungsProtokollAktiv = 250209330;
         private const int RES_Chargentext_AbfKennzeichenList = 250209334;
         private const int RES_ChargentextText = 250209335;
@@ -37,8 +39,9 @@ namespace belnetor.Sage100.Integration.Reservierung.Helper
         /// </summary>
         public static string CreateErfassungsKey(Mandant mandant)
         {
-            var r = new Random();
-            var rVal = r.Next(1, 32767);
+            int rVal;
+            lock (ErfassungsKeyRandomLock)
+                rVal = ErfassungsKeyRandom.Next(1, 32767);
             return $"{mandant.Benutzer.GetClientName(mandant)}::{mandant.Benutzer.Name}::{rVal}";
         }
 
