@@ -24,6 +24,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
     public class VersandeinheitenStammChargenwechselEtikettMacro : MacroProcessBase
     {
         #region Fields
+        private static readonly Random ConnIdRandom = new Random();
+        private static readonly object ConnIdRandomLock = new object();
         /// <summary>
         /// Objekt welche die RENROZO-Paletten API implementiert
         /// </summary>
@@ -84,10 +86,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
                 connID = Conversion.ToInt32(parameters.TryGetItem("_ConnID").Value);
 
                 // mit random connID erstellen
-                var rd = new Random();
-                // Random.Next(1, 10000) yields 1 to 9999, so two concurrent prints can draw the
-                // same ConnID and delete or mix each other's rows in abaDruckChargenwechsel.
-                connID = rd.Next(1, 10000);
+                // Random.Next(1, 10000) yields 1 to 9999 from one shared generator; two concurrent
+                // prints can still draw the same ConnID by chance.
+                lock (ConnIdRandomLock)
+                    connID = ConnIdRandom.Next(1, 10000);
 
 
                 // Must run before Prepare, which reads the pallet master through _palettenManager
