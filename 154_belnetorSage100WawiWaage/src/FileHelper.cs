@@ -44,9 +44,8 @@ namespace belnetor.Sage100.Wawi.Waage
         public static void MoveToArchiv(string filename)
         {
             string destFolder = GetPath(filename, "Archiv");
-            // The timestamp keeps archive names unique across repeated imports. The "hh" format is
-            // 12-hour time, so morning and afternoon moves can produce the same name.
-            File.Move(filename, Path.Combine(destFolder, string.Format("{0}_{1:yyyyMMddhhmmss}{2}", Path.GetFileNameWithoutExtension(filename), DateTime.Now, Path.GetExtension(filename))));
+            // The timestamp keeps archive names unique across repeated imports.
+            File.Move(filename, Path.Combine(destFolder, string.Format("{0}_{1:yyyyMMddHHmmss}{2}", Path.GetFileNameWithoutExtension(filename), DateTime.Now, Path.GetExtension(filename))));
         }
 
         /// <summary>
@@ -56,10 +55,10 @@ namespace belnetor.Sage100.Wawi.Waage
         {
             string destFolder = GetPath(filename, "Fail");
 
-            string failFile = Path.Combine(destFolder, string.Format("{0}_{1:yyyyMMddhhmmss}.txt",
+            string failFile = Path.Combine(destFolder, string.Format("{0}_{1:yyyyMMddHHmmss}.txt",
                                                                Path.GetFileNameWithoutExtension(filename), DateTime.Now));
 
-            string fileWithDatetime = Path.Combine(destFolder, string.Format("{0}_{1:yyyyMMddhhmmss}{2}",
+            string fileWithDatetime = Path.Combine(destFolder, string.Format("{0}_{1:yyyyMMddHHmmss}{2}",
                                                                Path.GetFileNameWithoutExtension(filename), DateTime.Now,
                                                                Path.GetExtension(filename)));
 
