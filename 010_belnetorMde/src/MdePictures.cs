@@ -241,14 +241,14 @@ namespace belnetor.Mde
         }
 
         [SqlIgnoreProperty]
-        public Dictionary<String, object> Parameters { get; } = new Dictionary<String, object>();
+        public Dictionary<String, object> Parameters { get; private set; } = new Dictionary<String, object>();
 
         internal MdeBelegPositionReferenzColli Clone(MdeBelegPositionReferenz parent = null)
         {
-            // This is a shallow copy. The clone shares the Parameters dictionary with the source,
-            // so SetParameter on one is visible on the other. Parent is replaced by the given
-            // parent, which is null when omitted.
+            // This is a shallow copy with its own Parameters dictionary. Parent is replaced by the
+            // given parent, which is null when omitted.
             var cloned = (MdeBelegPositionReferenzColli)this.MemberwiseClone();
+            cloned.Parameters = new Dictionary<String, object>(Parameters);
             cloned.Parent = parent;
             return cloned;
         }
