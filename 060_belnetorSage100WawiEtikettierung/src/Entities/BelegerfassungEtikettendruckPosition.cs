@@ -24,20 +24,21 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Entities
     public string Bericht { get; set; }
     public string Drucker { get; set; }
     /// <summary>
-    /// Get-only, so each object keeps one dictionary for its lifetime; callers add or remove
-    /// entries instead of replacing it.
+    /// Callers add or remove entries instead of replacing the dictionary; a clone gets its own.
     /// </summary>
-    public Dictionary<string, object> Parameters { get; } = new Dictionary<string, object>();
+    public Dictionary<string, object> Parameters { get; private set; } = new Dictionary<string, object>();
     public byte[] Timestamp { get; set; }
     public bool ReadOnly { get; set; }
 
     /// <summary>
-    /// Shallow copy: the clone shares the Parameters dictionary and the Timestamp array with the
-    /// original, so changing either one shows up in both.
+    /// Shallow copy: the clone shares the Timestamp array with the original and gets its own
+    /// Parameters dictionary.
     /// </summary>
     public BelegerfassungEtikettendruckPosition Clone()
     {
-      return (BelegerfassungEtikettendruckPosition)MemberwiseClone();
+      var clone = (BelegerfassungEtikettendruckPosition)MemberwiseClone();
+      clone.Parameters = new Dictionary<string, object>(Parameters);
+      return clone;
     }
   }
 }
