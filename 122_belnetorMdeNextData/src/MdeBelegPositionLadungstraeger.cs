@@ -68,9 +68,11 @@ namespace belnetor.Mde.Next.Data
         #region Business Logic
         public MdeBelegPositionLadungstraeger Clone()
         {
-            // Shallow copy: Parent, ReferenceObject and the Parameters dictionary are shared with
-            // the original, so changing the copy's Parameters also changes the original's.
-            return (MdeBelegPositionLadungstraeger)MemberwiseClone();
+            // Shallow copy: Parent and ReferenceObject are shared with the original; the copy gets
+            // its own Parameters dictionary.
+            var clone = (MdeBelegPositionLadungstraeger)MemberwiseClone();
+            clone.Parameters = new Dictionary<string, object>(Parameters);
+            return clone;
         }
 
         [SqlIgnoreProperty]

@@ -18,9 +18,11 @@ public class MdeBelegPositionLadungstraeger: UserDefinedFieldEntityBase
 
     public MdeBelegPositionLadungstraeger Clone()
     {
-        // Shallow copy: Parent, ReferenceObject and the Parameters dictionary are shared with the
-        // original, not duplicated.
-        return (MdeBelegPositionLadungstraeger)this.MemberwiseClone();
+        // Shallow copy: Parent and ReferenceObject are shared with the original; the copy gets its
+        // own Parameters dictionary.
+        var clone = (MdeBelegPositionLadungstraeger)this.MemberwiseClone();
+        clone.Parameters = new Dictionary<string, object>(this.Parameters);
+        return clone;
     }
 
     public override string UserDefinedFieldsClassName => "MDE-Belegposition-Ladungstraeger";
