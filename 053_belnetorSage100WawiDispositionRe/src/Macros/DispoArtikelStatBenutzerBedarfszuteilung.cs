@@ -50,12 +50,17 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
                     bereich = pBereich.Value;
                 }
 
+                var pBenutzer = parameters.TryGetItem("_Benutzer");
+                if (pBenutzer != null && !string.IsNullOrWhiteSpace(pBenutzer.Value))
+                {
+                    username = pBenutzer.Value;
+                }
+
                 // Main
                 if (pData != null)
                 {
                     var recordID = pData.Value.ToInt32();
-                    // username always starts empty here, so it is always taken from the record;
-                    // with no record id it stays empty and the later user-level blocks do nothing.
+                    // When no username was passed, it is taken from the record.
                     if (string.IsNullOrEmpty(username)) username = DispoArtikelStatBenutzerHelper.GetUsername(Mandant, recordID);
                     if (istGeandert != null)
                         DispoArtikelStatBenutzerHelper.DoGeaendert(Mandant, recordID, username, bereich, istGeandert.Value);
@@ -97,9 +102,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
                                                                            username, bereich);
                 }
 
-                // This branch needs a username but also a missing or zero record id; username is
-                // only set from a record, so this holds only when a record id was given and it was
-                // 0.
+                // This branch needs a username but also a missing or zero record id.
                 if (!string.IsNullOrEmpty(username) && (pData == null || pData.Value.ToInt32() == 0))
                 {
                     var save = false;
