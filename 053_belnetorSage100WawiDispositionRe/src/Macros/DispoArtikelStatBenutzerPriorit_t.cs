@@ -42,10 +42,11 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
             // Periods are encoded as year * 1000 + month, using the previous month as the end; for
             // example March 2024 gives 2024002, and the start becomes 2023003, twelve months
             // inclusive.
-            periodeBis = DateTime.Now.Year * 1000 + DateTime.Now.Month - 1;
-            // The month minus one is at most 11, so the first branch is never taken; in January
-            // the end is year * 1000 + 0.
-            periodeVon = DateTime.Now.Month - 1 == 12 ? (periodeBis - 11) : (periodeBis - 1000 + 1);
+            DateTime vormonat = DateTime.Now.AddMonths(-1);
+            periodeBis = vormonat.Year * 1000 + vormonat.Month;
+            // When the end is December, the start is January of the same year; in January the end
+            // is December of the prior year.
+            periodeVon = vormonat.Month == 12 ? (periodeBis - 11) : (periodeBis - 1000 + 1);
             // Both period parameters must exist beforehand because their values are overwritten in
             // place, not added.
             parameters.TryGetItem("_PeriodeVon").Value = periodeVon.ToString();
