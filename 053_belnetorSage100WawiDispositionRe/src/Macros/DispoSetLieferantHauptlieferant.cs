@@ -14,9 +14,9 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
     public class DispoSetLieferantHauptlieferant : MacroProcessBase
     {
         /// <summary>
-        /// Reports the same name as the other master data macros.
+        /// Reports the macro's own name.
         /// </summary>
-        protected override string Name => "DispoStammdatenUpdate";
+        protected override string Name => "DispoSetLieferantHauptlieferant";
 
         protected override NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage)
         {
