@@ -283,14 +283,14 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData
                 itemStandortBeruecksichtigen.Save(Renlarex.OfficeLine.Data.Entities.EntitySaveOptions.SaveTo); // Update
 
                 // When the mapping is switched off, the current DisStandort is first copied to
-                // DisStandortKonfiguriert, but only where that column is still empty. After that
+                // DisStandortKonfiguriert. After that
                 // every row is set to 'ohne'. This order keeps the earlier configuration so it can
                 // be restored later.
                 if (!ConversionHelper.ToBoolean(itemStandortBeruecksichtigen.WertValue))
                 {
                     // Rows already set to 'ohne' are not copied. This stops a second switch-off
                     // from overwriting the saved value with 'ohne'.
-                    string stmt = "update abaDisStandortMapping set DisStandortKonfiguriert = DisStandort where Mandant = @mandant and DisStandortKonfiguriert is null and DisStandort <> 'ohne'";
+                    string stmt = "update abaDisStandortMapping set DisStandortKonfiguriert = DisStandort where Mandant = @mandant and DisStandort <> 'ohne'";
                     Integration.Data.GenericDeviceDapper.Execute(_mandant.MainDevice, stmt, new { mandant = _mandant.Id});
 
                     stmt = "update abaDisStandortMapping set DisStandort = 'ohne' where Mandant = @mandant";
