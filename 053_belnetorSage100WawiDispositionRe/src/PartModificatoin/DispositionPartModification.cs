@@ -30,8 +30,9 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.PartModificatoin
                 foreach (BenutzerEinstellungenUIItem config in configs)
                 {
                     DetailPartReference dpRef = detailPartRefs.FirstOrDefault(p => p.KeyValue == config.DetailElement);
-                    // A setting whose DetailElement matches no panel makes dpRef null, and this
-                    // line then throws.
+                    // A setting whose DetailElement matches no panel makes dpRef null, and it is
+                    // then skipped.
+                    if (dpRef == null) continue;
                     dpRef.IsVisible = config.Sichtbar;
                 }
 
