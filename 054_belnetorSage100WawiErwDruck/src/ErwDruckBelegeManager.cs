@@ -307,6 +307,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                 catch (Exception ex)
                 {
                     TraceLog.LogException(ex);
+                    druckbeleg.FehlerText += ex.Message;
                 }
             }
         }
@@ -318,6 +319,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck
             {
                 var items = GetMailItems(druckbeleg, errors);
                 items.ForEach(mailItem => SendMailItem(druckbeleg, mailItem, errors));
+                if (errors.Any()) druckbeleg.FehlerText = errors.GetDescriptionSummary();
             }
             catch (Exception ex)
             {
@@ -499,6 +501,10 @@ namespace belnetor.Sage100.Wawi.ErwDruck
                         if (size <= druckbeleg.ErwDruckDataConfig.EmailMaxGroesse.Value)
                         {
                             attachments.Add(dokument.Zieldatei);
+                        }
+                        else
+                        {
+                            errors.Add(new ApplicationStateInfoItem(25020, "E-Mail konnte nicht versendet werden. Mail-Anhang ist zu groß.\n", "ErwDruckBelegeManager"));
                         }
                     }
                 }
