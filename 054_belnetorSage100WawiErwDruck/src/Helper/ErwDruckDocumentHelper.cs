@@ -116,8 +116,8 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
                 QueryParameterList dataParameterList2 = new QueryParameterList();
                 dataParameterList2.AddClauseParameter(new ClauseParameter("Mandant", mandant.Id));
                 dataParameterList2.AddClauseParameter(new ClauseParameter("BelPosID", ekbp.BelPosID));
-                VKBelegePositionenChargenSet vkbpc = mandant.MainDevice.Entities.VKBelegePositionenChargen.GetList(dataParameterList2);
-                foreach (VKBelegePositionenChargenItem vkbpcItem in vkbpc)
+                EKBelegePositionenChargenSet vkbpc = mandant.MainDevice.Entities.EKBelegePositionenChargen.GetList(dataParameterList2);
+                foreach (EKBelegePositionenChargenItem vkbpcItem in vkbpc)
                 {
                   sourceDocs = GetChargenDocumentsSammelmappe(mandant, druckBeleg, docConfig, ekbp.BelPosID, artikelItem, ekbp.AuspraegungIDValue, vkbpcItem.Charge, docConfig.Selektion, docConfig.Name).Where(p => !String.IsNullOrWhiteSpace(p)).ToList();
                   AddDocuments(sourceDocs, druckBeleg, docConfig, dokumentModus);
@@ -210,8 +210,8 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
                 QueryParameterList dataParameterList2 = new QueryParameterList();
                 dataParameterList2.AddClauseParameter(new ClauseParameter("Mandant", mandant.Id));
                 dataParameterList2.AddClauseParameter(new ClauseParameter("BelPosID", ekbp.BelPosID));
-                VKBelegePositionenChargenSet vkbpc = mandant.MainDevice.Entities.VKBelegePositionenChargen.GetList(dataParameterList2);
-                foreach (VKBelegePositionenChargenItem vkbpcItem in vkbpc)
+                EKBelegePositionenChargenSet vkbpc = mandant.MainDevice.Entities.EKBelegePositionenChargen.GetList(dataParameterList2);
+                foreach (EKBelegePositionenChargenItem vkbpcItem in vkbpc)
                 {
                   sourceDocs = GetPositionChargeDocuments(mandant, druckBeleg, docConfig, ekbp.BelPosID, ekbp.Artikelnummer, vkbpcItem.Charge).Where(p => !String.IsNullOrWhiteSpace(p)).ToList();
                   if (sourceDocs.Count == 0 && ConversionHelper.ToBoolean(artikelItem.UserDefinedFields["USER_ErwDruckChargendokErforderlich"].Value))
@@ -522,9 +522,9 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
       // This throws if configDirectory does not exist or is null, for example when Quellpfad has
       // no directory part.
       IEnumerable<string> files = Directory.EnumerateFiles(configDirectory);
-      // Only files whose name equals the resolved base name plus extension are considered. The
-      // comparison is case-sensitive.
-      files = files.Where(p => Path.GetFileName(p) == configFilename + configFileExtension);
+      // Only files with the configured extension are considered; their name segments are checked
+      // below. The comparison is case-sensitive.
+      files = files.Where(p => Path.GetExtension(p) == configFileExtension);
       foreach (string fileName in files)
       {
         string fileNameWOExt = Path.GetFileNameWithoutExtension(fileName);

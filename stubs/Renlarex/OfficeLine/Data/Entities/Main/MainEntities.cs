@@ -61,6 +61,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
             VKBelegePositionen = new VKBelegePositionenRepository(device);
             EKBelegePositionen = new EKBelegePositionenRepository(device);
             VKBelegePositionenChargen = new VKBelegePositionenChargenRepository(device);
+            EKBelegePositionenChargen = new EKBelegePositionenChargenRepository(device);
             Ansprechpartner = new EntityTable<AnsprechpartnerItem>(device, "ELBELORAnsprechpartner", "Nummer", "Mandant");
             AnsprechpartnerZuordnung = new EntityTable<AnsprechpartnerZuordnungItem>(device, "ELBELORAnsprechpartnerZuordnung", "Adresse", "Typ", "Mandant");
             AdressenBelegartenKommunikation = new EntityTable<AdressenBelegartenKommunikationItem>(device, "ELBELORAdressenBelegartenKommunikation", "Adresse", "TypBelegart", "Mandant");
@@ -126,6 +127,7 @@ namespace Renlarex.OfficeLine.Data.Entities.Main
         public VKBelegePositionenRepository VKBelegePositionen { get; }
         public EKBelegePositionenRepository EKBelegePositionen { get; }
         public VKBelegePositionenChargenRepository VKBelegePositionenChargen { get; }
+        public EKBelegePositionenChargenRepository EKBelegePositionenChargen { get; }
         public EntityTable<AnsprechpartnerItem> Ansprechpartner { get; }
         public EntityTable<AnsprechpartnerZuordnungItem> AnsprechpartnerZuordnung { get; }
         public EntityTable<AdressenBelegartenKommunikationItem> AdressenBelegartenKommunikation { get; }
