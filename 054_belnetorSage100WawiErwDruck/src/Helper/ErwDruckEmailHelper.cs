@@ -72,7 +72,7 @@ namespace belnetor.Sage100.Wawi.ErwDruck.Helper
                 // "<temp>\Beleg_4711.pdf".
                 if ((string.IsNullOrWhiteSpace(filename) || filename.Contains("[$AccessCaption]")) && druckBeleg.NamedParameters.Any(p => p.Name == "$AccessCaption"))
                 {
-                    filename = filename.Replace("[$AccessCaption]", druckBeleg.NamedParameters.TryGetItem("$AccessCaption").Value);
+                    filename = filename?.Replace("[$AccessCaption]", druckBeleg.NamedParameters.TryGetItem("$AccessCaption").Value);
 
                     if (string.IsNullOrWhiteSpace(filename)) { filename = druckBeleg.NamedParameters.TryGetItem("$AccessCaption").Value; }
                 }
