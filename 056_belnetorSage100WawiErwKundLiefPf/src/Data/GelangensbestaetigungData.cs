@@ -222,6 +222,9 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
             GelangensbestaetigungItem item =
                 GenericDeviceDapper.QueryFirstOrDefault<GelangensbestaetigungItem>(mandant.MainDevice, sql, new { Mandant = mandant.Id, ID = id});
 
+            if (item == null)
+                return null;
+
             // Positions are loaded separately through GelangenId.
             item.Positionen = LoadPos(mandant, id);
 
