@@ -297,11 +297,10 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
             // hier muss auch im zweiten Schritt die ktoGruppe abgefragt werden, wenn diese noch nicht aus dem Rumpf der Position kommt
             if (string.IsNullOrWhiteSpace(ktoGruppe) && !String.IsNullOrWhiteSpace(kto))
             {
-                // This lookup filters by Mandant and Kto only, not by KtoArt; if the same number
-                // is both a customer and a supplier account, the first row found decides the
-                // group.
-                const string stm = "select Gruppe from ELBELORKontokorrent k with (nolock) where Mandant = @Mandant and Kto = @kto";
-                ktoGruppe = man.MainDevice.QueryFirstOrDefault<string>(stm, new { Mandant = man.Id, kto = kto });
+                // This lookup filters by Mandant, Kto and, when given, KtoArt, so the group of the
+                // account type in question is used.
+                const string stm = "select Gruppe from ELBELORKontokorrent k with (nolock) where Mandant = @Mandant and Kto = @kto and (KtoArt = @ktoArt or isnull(@ktoArt, '') = '')";
+                ktoGruppe = man.MainDevice.QueryFirstOrDefault<string>(stm, new { Mandant = man.Id, kto = kto, ktoArt = ktoArt });
             }
             return GetListIntern(man,
                                  null,
