@@ -162,7 +162,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
                 + " ORDER BY ELBELORTextbausteinePlatzhalter.Platzhalter";
 
             IGenericCommand cmd = man.MainDevice.GenericConnection.CreateSqlStringCommand(sSql);
-            cmd.AppendInParameter("Klasse", typeof(short), Konstanten.MailVersandTexte.KlasseKtoArtikelEmailTexte);
+            cmd.AppendInParameter("Klasse", typeof(short), klasse);
 
             Dictionary<string, string> m_pTextbausteine = new Dictionary<string, string>();
 
