@@ -83,7 +83,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Entities
         public override string ToString()
         {
             // Counts the ids separated by ';' and skips empty segments. Example: "3;;7;" counts 2.
-            return $"Artikel: {Artikelnummer}, ID Sel: {KontoArtikelIdSelected}, ID-Anz.: {KontoArtikelIdText.Split(new[] { ';' }, System.StringSplitOptions.RemoveEmptyEntries).Count()}";
+            return $"Artikel: {Artikelnummer}, ID Sel: {KontoArtikelIdSelected}, ID-Anz.: {(KontoArtikelIdText ?? string.Empty).Split(new[] { ';' }, System.StringSplitOptions.RemoveEmptyEntries).Count()}";
         }
     }
 }
