@@ -694,10 +694,9 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
                         // and must not be checked again.
                         if (item.Bag.ExistParameter("IsDeleted") && item.Bag.ShortValues["IsDeleted"] != 0)
                         {
-                            // The name isValid is inverted: it means "stop/failed", but it is also
-                            // set for deleted lines. So a document whose last seen article line is
-                            // deleted returns false.
-                            isValid = true;
+                            // The name isValid is inverted: it means "stop/failed". Deleted lines
+                            // do not set it, so they do not reject the document.
+                            isValid = false;
                             continue;
                         }
 
