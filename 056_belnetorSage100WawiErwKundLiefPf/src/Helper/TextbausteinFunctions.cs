@@ -100,12 +100,14 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
                     for (; count2 >= 0; count2 += -1)
                     {
                         if (string.Equals(tbVorhanden[count2], tbAlle[count].Text, StringComparison.InvariantCultureIgnoreCase))
+                        {
                             tbZuVerwenden.RemoveAt(count);
+                            break;
+                        }
                     }
                 }
 
-                // Every block in tbAlle whose text matches a remaining entry is inserted, so
-                // blocks with equal text each match each other and can be added more than once.
+                // Every block in tbAlle whose text matches a remaining entry is inserted once.
                 foreach (Textbaustein textbaustein in tbAlle)
                 {
                     for (int i = 0; i < tbZuVerwenden.Count; i++)
@@ -125,6 +127,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
                             beleg.Positionen.Add(belegPos);
 
                             belegPos = null;
+                            break;
                         }
                     }
                 }
@@ -489,13 +492,19 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
                         beleg.FusstextRtf += Environment.NewLine;
 
                     // Each representation is appended to itself, so HTML and RTF keep whatever the
-                    // document held before plus a line break.
+                    // document held before plus a line break; two RTF texts are rebuilt from HTML.
                     beleg.Kopftext += reader.GetString("Kopftext");
                     beleg.KopftextHtml += reader.GetString("KopftextHTML");
-                    beleg.KopftextRtf += reader.GetString("KopftextRTF");
+                    if (Info.IsNullOrEmpty(beleg.KopftextRtf) || Info.IsNullOrEmpty(reader.GetString("KopftextRTF")))
+                        beleg.KopftextRtf += reader.GetString("KopftextRTF");
+                    else
+                        beleg.KopftextRtf = ConversionHelper.HtmlToRtf(beleg.KopftextHtml);
                     beleg.Fusstext += reader.GetString("Fusstext");
                     beleg.FusstextHtml += reader.GetString("FusstextHTML");
-                    beleg.FusstextRtf += reader.GetString("FusstextRTF");
+                    if (Info.IsNullOrEmpty(beleg.FusstextRtf) || Info.IsNullOrEmpty(reader.GetString("FusstextRTF")))
+                        beleg.FusstextRtf += reader.GetString("FusstextRTF");
+                    else
+                        beleg.FusstextRtf = ConversionHelper.HtmlToRtf(beleg.FusstextHtml);
                 }
             }
         }
@@ -541,6 +550,8 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
                         // Length of the text between "[" and the next "]"; e.g. "[Ab]" at position
                         // 1 gives 4 - 1 - 1 = 2. Empty brackets "[]" end the loop.
                         InStrPosRechts = Strings.InStr(InStrPos, vString, "]", CompareMethod.Binary) - InStrPos - 1;
+                        if (InStrPosRechts < 0)
+                            break;
                         sPart = Strings.Mid(vString, InStrPos + 1, InStrPosRechts);
                         lInStrPos = InStrPos;
                         //keine Klammern mehr
@@ -666,9 +677,10 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Helper
                         break;
                     }
 
-                    // Uses the first "]" in the whole text, so a "]" before the first "[" makes
-                    // the length negative and Substring throws.
-                    lInStrPosRechts = vString.IndexOf("]", StringComparison.InvariantCultureIgnoreCase) - InStrPos - 1;
+                    // Uses the first "]" after the "["; without one the search ends.
+                    lInStrPosRechts = vString.IndexOf("]", InStrPos, StringComparison.InvariantCultureIgnoreCase) - InStrPos - 1;
+                    if (lInStrPosRechts < 0)
+                        break;
                     platzhalter = vString.Substring(InStrPos + 1, lInStrPosRechts);
 
                     if (lInStrPosRechts == 0)
