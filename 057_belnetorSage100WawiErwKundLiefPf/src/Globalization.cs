@@ -129,7 +129,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung
                                 Kto = kto,
                                 Artikelnummer = rabattlistenArtikelItem.ArtikelnummerValue,
                                 AuspraegungID = rabattlistenArtikelItem.AuspraegungIDValue,
-                                PreislisteID = rabattlistenArtikelItem.ID,
+                                PreislisteID = rabattlisteId,
                                 DatumVon = rabattlisteItem.GueltigVonValue,
                                 DatumBis = rabattlisteItem.GueltigBisValue,
                                 KalenderwocheVon = kalenderwocheVon,
