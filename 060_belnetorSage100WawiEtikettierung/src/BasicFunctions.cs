@@ -45,20 +45,25 @@ namespace belnetor.Sage100.Wawi.Etikettierung
             string querystring = "SELECT ELBELORAdressen.USER_KundeVKPreis FROM ELBELORAdressen INNER JOIN ELBELORKontokorrent ON ELBELORAdressen.Adresse = ELBELORKontokorrent.Adresse " +
                 " AND ELBELORAdressen.Mandant = ELBELORKontokorrent.Mandant " +
                  "WHERE ELBELORKontokorrent.Mandant = " + mandant.Id.ToString() + " AND Kto =" + SqlStrings.ToSqlString(kto);
-            IGenericReader genericReader = mandant.MainDevice.GenericConnection.ExecuteReader(querystring);
-            if (genericReader.HasRows)
+            using (IGenericReader genericReader = mandant.MainDevice.GenericConnection.ExecuteReader(querystring))
             {
-                if (updateKto)
+                if (genericReader.HasRows)
                 {
-                    // Storing needs both an account and a value; otherwise nothing is written and
-                    // an empty string is returned.
-                    if (string.IsNullOrWhiteSpace(kto)) return string.Empty;
-                    if (string.IsNullOrWhiteSpace(ktoVkPreis)) return string.Empty;
-                    mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql);
+                    if (updateKto)
+                    {
+                        // Storing needs both an account and a value; otherwise nothing is written and
+                        // an empty string is returned.
+                        if (string.IsNullOrWhiteSpace(kto)) return string.Empty;
+                        if (string.IsNullOrWhiteSpace(ktoVkPreis)) return string.Empty;
+                        mandant.MainDevice.GenericConnection.ExecuteNonQuery(sql);
+                        ret = ktoVkPreis;
+                    }
+                    else
+                    {
+                        // Without an update the value is read from the address.
+                        ret = genericReader.GetString("USER_KundeVKPreis");
+                    }
                 }
-                // The value read comes from the reader opened before the update, so it is the old
-                // value, not the stored one.
-                ret = genericReader.GetString("USER_KundeVKPreis");
             }
 
             if (string.IsNullOrWhiteSpace(ret))
@@ -93,6 +98,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung
 					return decimal.Zero;
 				}
 				KontokorrentItem kontokorrent = mandant.MainDevice.Entities.Kontokorrent.GetItem(kunde, mandant.Id);
+				if (kontokorrent == null)
+				{
+					return decimal.Zero;
+				}
 				AdressenItem adresse = mandant.MainDevice.Entities.Adressen.GetItem(kontokorrent.AdresseValue, mandant.Id);
 				string preisKunde = ConversionHelper.ToString(adresse.UserDefinedFields["USER_KundeVKPreis"].Value);
 				if (string.IsNullOrWhiteSpace(preisKunde))
