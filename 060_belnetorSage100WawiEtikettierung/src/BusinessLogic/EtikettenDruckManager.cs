@@ -45,6 +45,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
 
         private List<DruckArtikelItem> _druckEtiketten = null;
         private DruckJobItem _druckJob = null;
+        private int _anzahlEingefuegt = 0;
         #endregion
 
         #region Properties
@@ -284,8 +285,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
                 }
                 druckItem.DruckEtikettDetails = new DruckArtikelItemDetailItem(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction()) { Menge = mengeAufEtikett, Mandant = _mandant.Id, Referenznummer = referenznummerAufEtikett, Referenzzeichen = referenzzeichenAufEtikett };
                 // A charge or serial item with its own config id is labelled only with that
-                // config. If the id is not found in the list, null is passed on.
-                if (chargeSerienNrItem.ConfigId > 0) AddEtikett(druckItem, config.FirstOrDefault(p => p.Id == chargeSerienNrItem.ConfigId));
+                // config. If the id is not found in the list, no label is queued for the item.
+                if (chargeSerienNrItem.ConfigId > 0) { var configItem = config.FirstOrDefault(p => p.Id == chargeSerienNrItem.ConfigId); if (configItem != null) AddEtikett(druckItem, configItem); }
                 else AddEtikett(druckItem, config);
             }
 
@@ -343,6 +344,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
             // Article number is used as both lower and upper bound to fetch just one article; the
             // first match is used.
             var artikelItem = ArtikelData.GetList(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _mandant.Id, artikelnummer, artikelnummer, auspraegungId, string.Empty, string.Empty, string.Empty).FirstOrDefault();
+            if (artikelItem == null) return;
 
             if (!_nurStandardEan)
             {
@@ -519,13 +521,13 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
         }
 
         /// <summary>
-        /// Writes all queued labels to the database under the print job. Does nothing when the
-        /// queue is empty, so no job is created in that case.
+        /// Writes the labels queued since the last call to the database under the print job. Does
+        /// nothing when no new label is queued, so no job is created in that case.
         /// </summary>
         public void ExecutePrepare()
         {
             //prepare druck (cleanup, check entry)
-            if (!DruckEtiketten.Any()) return;
+            if (DruckEtiketten.Count <= _anzahlEingefuegt) return;
             // The print job is created once and then reused, so every ExecutePrepare on this
             // manager writes into the same job; calling Print later relies on this job being set
             // unless a job id is passed in.
@@ -535,10 +537,12 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
             if (_connId <= 0) _connId = _mandant.MultiUserServiceMain.ConnectionId;
 
             // All queued labels are flagged before the insert, including those already inserted by
-            // an earlier ExecutePrepare on the same manager, and the whole list is inserted again
-            // on each call.
+            // an earlier ExecutePrepare on the same manager, and only the labels queued since the
+            // last call are inserted.
             DruckEtiketten.ForEach(p => p.IstGedruckt = true);
-            EtikettenDruckData.Insert(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), ConnId, _mandant.Id, DruckEtiketten, DruckJob);
+            var neueEtiketten = DruckEtiketten.Skip(_anzahlEingefuegt).ToList();
+            EtikettenDruckData.Insert(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), ConnId, _mandant.Id, neueEtiketten, DruckJob);
+            _anzahlEingefuegt = DruckEtiketten.Count;
         }
 
         private void AddEtikett(DruckArtikelItem etikett, IEnumerable<EtikettConfig> config)
