@@ -28,10 +28,6 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
             var etikettChargenAnalysenList = new List<DynamicParameters>();
             var etikettNaehrwerteList = new List<DynamicParameters>();
 
-			//first, insert the print job
-			if (druckJob.Id == 0)
-				DruckJobData.Insert(conn, trans, druckJob);
-
             var doTransaction = false;
             try
             {
@@ -40,6 +36,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
                     trans = conn.BeginTransaction();
                     doTransaction = true;
                 }
+
+                //first, insert the print job
+                if (druckJob.Id == 0)
+                    DruckJobData.Insert(conn, trans, druckJob);
 
                 // Labels get consecutive sub-IDs starting from the job's next ID. For example, if
                 // it returns 5, three labels get 5, 6 and 7. The readers below match child rows to
@@ -211,7 +211,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Data
 		/// </summary>
 		public static void ClearTables(IDbConnection conn, IDbTransaction trans, int connId)
 		{
-			var sql = @"delete from abaDruckEtiketten where ConnId = @connId; delete from abaDruckEtikettenDetails where ConnId = @connId; delete from abaDruckEtikettenNaehrwerte where ConnId = @connId";
+			var sql = @"delete from abaDruckEtiketten where ConnId = @connId; delete from abaDruckEtikettenDetails where ConnId = @connId; delete from abaDruckEtikettenChargenAnalysen where ConnId = @connId; delete from abaDruckEtikettenNaehrwerte where ConnId = @connId";
 			var param = new { connId = connId };
             conn.Execute(sql, param, trans);
 		}
