@@ -124,13 +124,15 @@ namespace belnetor.Sage100.Wawi.Etikettierung
                                 eanRet = genericReader.GetString("EANNummer");
                                 // Adding one through double keeps 12 digits exact, since they are
                                 // well below the 15 to 17 significant digits a double holds.
-                                eanRet = Convert.ToString(Convert.ToDouble(eanRet) + 1d);
+                                eanRet = Convert.ToString(Convert.ToDouble(eanRet) + 1d).PadLeft(eanRet.Length, '0');
                             }
                             else
                                 eanRet = EANBetriebsnummer(mandant);
                         }
                     }
                 }
+                if (string.CompareOrdinal(eanRet, EANNummernbereichMax(mandant).Left(12)) > 0)
+                    return Properties.Resources.ErrNummernkreisEnde;
                 // The check digit is recomputed for the new 12-digit body.
                 eanComplete = EANFunctions.EANCreateComplete(eanRet);
                 string sql = string.Format("(Mandant = {0}) AND (EANNummer = {1})", mandant.Id, SqlStrings.ToSqlString(eanComplete));
@@ -210,11 +212,13 @@ namespace belnetor.Sage100.Wawi.Etikettierung
 				sqlQuery.Append(" ON dbo.syscolumns.id = dbo.sysobjects.id");
 				sqlQuery.AppendFormat(" WHERE (dbo.sysobjects.name = {0}) AND (dbo.syscolumns.name = {1})", SqlStrings.ToSqlString(table), SqlStrings.ToSqlString(field));
 
-				IGenericReader genericReader = mandant.MainDevice.GenericConnection.ExecuteReader(sqlQuery.ToString());
-				if (genericReader.HasRows)
-					return true;
-				else
-					return false;
+				using (IGenericReader genericReader = mandant.MainDevice.GenericConnection.ExecuteReader(sqlQuery.ToString()))
+				{
+					if (genericReader.HasRows)
+						return true;
+					else
+						return false;
+				}
 			}
 			catch (Exception ex)
 			{
