@@ -147,7 +147,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RFID
 						break;
 
 					case CAENRFIDProtocol.CAENRFID_PROTOCOL_EPC_C1G2:
-						for (int i = 0; i >= (_RFID.SGTIN.Length - 1); i++)
+						for (int i = 0; i <= (_RFID.SGTIN.Length - 1); i++)
 						{
 							int retryCounter = 0;
 							do
