@@ -82,6 +82,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RFID
 					catch (Exception ex)
 					{
 						TraceLog.LogException(ex);
+						throw;
 					}
 
 					if (_RFID.SGTIN == _sgtinTag)
@@ -98,7 +99,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RFID
 						SystemSounds.Beep.Play();
 					}
 
-					if (intCounter > 100)
+					if (intCounter >= 100 && _RFID.SGTIN != _sgtinTag)
 					{
 						SystemSounds.Hand.Play();
 						TraceLog.LogException(new OfficeLineException(Resources.ErrRFIDWrite));
@@ -111,8 +112,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RFID
 			}
 			catch (Exception ex)
 			{
-				// Every failure, including too many tags, is only logged, so Write does not throw.
+				// Every failure, including too many tags, is logged and passed on to the caller.
 				TraceLog.LogException(ex);
+				throw;
 			}
 		}
 
@@ -190,6 +192,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RFID
 			catch (Exception ex)
 			{
 				TraceLog.LogException(ex);
+				throw;
 			}
 		}
 
