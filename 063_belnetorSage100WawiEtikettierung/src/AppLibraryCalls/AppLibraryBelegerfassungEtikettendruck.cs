@@ -99,9 +99,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
                 // A selection matching the document's flag and entry type overrides report and
                 // printer of the first configuration only.
                 var selection = EtikettConfigData.Get(this.Mandant, beleg.Kennzeichen, beleg.Erfassungsart).FirstOrDefault();
-                if (!string.IsNullOrWhiteSpace(selection?.Report))
+                if (!string.IsNullOrWhiteSpace(selection?.Report) && configurations.Count > 0)
                     configurations.FirstOrDefault().Report = selection.Report;
-                if (!string.IsNullOrWhiteSpace(selection?.Printer))
+                if (!string.IsNullOrWhiteSpace(selection?.Printer) && configurations.Count > 0)
                     configurations.FirstOrDefault().Printer = selection.Printer;
 
                 #endregion
