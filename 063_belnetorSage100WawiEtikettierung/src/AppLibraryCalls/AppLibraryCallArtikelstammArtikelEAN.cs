@@ -76,10 +76,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
                     #region
                     eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.GetNextFreeEAN(this.Mandant);
 
-                    // When the next free EAN equals the one passed in, the last character is
-                    // replaced by "1" and the EAN is rebuilt through EANCreateComplete.
+                    // When the next free EAN equals the one passed in, the digits before the
+                    // check digit are advanced by one and the EAN is rebuilt through EANCreateComplete.
                     if (eancomplete == eanNummer) {
-                        eancomplete = eancomplete.Left(eancomplete.Length - 1) + 1.ToString();
+                        eancomplete = (long.Parse(eancomplete.Left(eancomplete.Length - 1)) + 1).ToString().PadLeft(eancomplete.Length - 1, '0') + 1.ToString();
                         eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.EANCreateComplete(eancomplete);
                     }
 
@@ -93,7 +93,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.AppLibraryCalls {
                         // as taken.
                         dovereinmal = this.Mandant.MainDevice.GenericConnection.Lookup.RowExists("EANNummer", "abaArtikelEAN WITH(READUNCOMMITTED)", where);
                         if (dovereinmal) {
-                            eancomplete = eancomplete.Left(eancomplete.Length - 1) + 1.ToString();
+                            eancomplete = (long.Parse(eancomplete.Left(eancomplete.Length - 1)) + 1).ToString().PadLeft(eancomplete.Length - 1, '0') + 1.ToString();
                             eancomplete = belnetor.Sage100.Wawi.Etikettierung.EANFunctions.EANCreateComplete(eancomplete);
                         }
                     }
