@@ -158,9 +158,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 
                             keyField = "Artikelnummer";
 
-                            // If the variant has no standard EAN, the row came from abaArtikelEAN.
+                            // If the row's EAN is not the variant's standard EAN, the row came from abaArtikelEAN.
                             // When deleting, it is redirected there, keyed by column Artikel.
-                            if (string.IsNullOrWhiteSpace(_mandant.MainDevice.Lookup.GetString("EANNummer", "ELBELORArtikelVarianten", clause)))
+                            if (_deleteEANNummer && _mandant.MainDevice.Lookup.GetString("EANNummer", "ELBELORArtikelVarianten", clause) != reader.GetString("EANNummer"))
                             {
                                 if (_deleteEANNummer)
                                 {
@@ -183,9 +183,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                             // this row. Rows already written stay written.
                             if (ean == EndeNummernkreis)
                             {
-                                // Sets the message here and breaks, but the code after the loop
-                                // resets _cancel to false and replaces the message with the count.
-                                // A caller therefore sees only the count.
+                                // Sets the message here and breaks. The code after the loop leaves
+                                // _cancel and the message in place, so a caller sees that the
+                                // range ran out.
                                 _cancel = true;
                                 _cancelMessage = @"Die max. Anzahl von zu vergebenen EAN-Nummern in diesem Nummernkreis ist erreicht.";
                                 TraceLog.LogWarning(_cancelMessage);
@@ -198,6 +198,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                     }
                 }
 
+                if (_cancel)
+                    return;
                 _cancel = false;
                 if (_deleteEANNummer)
                     _cancelMessage = string.Format("Es wurden {0} EANNummern gelöscht.", userCount);
@@ -381,8 +383,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
             if (_deleteEANNummer)
             {
                 clause = clause + " AND " + table + "." + field + " IS NOT NULL " +
-                    " AND (LEFT(" + table + "." + field + ", LEN(" + table + "." + field + ") - 1) >= " + EANFunctions.EANNummernbereichMin(_mandant).Left(12).ToSqlString() + ") " +
-                    " AND (LEFT(" + table + "." + field + ", LEN(" + table + "." + field + ") - 1) <= " + EANFunctions.EANNummernbereichMax(_mandant).Left(12).ToSqlString() + ") ";
+                    " AND (LEFT(" + table + "." + field + ", CASE WHEN LEN(" + table + "." + field + ") > 0 THEN LEN(" + table + "." + field + ") - 1 ELSE 0 END) >= " + EANFunctions.EANNummernbereichMin(_mandant).Left(12).ToSqlString() + ") " +
+                    " AND (LEFT(" + table + "." + field + ", CASE WHEN LEN(" + table + "." + field + ") > 0 THEN LEN(" + table + "." + field + ") - 1 ELSE 0 END) <= " + EANFunctions.EANNummernbereichMax(_mandant).Left(12).ToSqlString() + ") ";
             }
             else
                 clause = clause + " AND (" + table + "." + field + " IS NULL OR " + table + "." + field + " = '')";
