@@ -162,9 +162,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
             foreach (Entities.DruckArtikelItem etikett in druckEtikettenList)
             {
                 // Each stored line takes the count from the position with the same DruckjobSubId.
-                // A stored line with no matching position makes FirstOrDefault return null, and
-                // reading Anzahl then throws before anything is written.
-                etikett.AnzahlEtiketten = item.BelegerfassungEtikettendruckPositionen.FirstOrDefault(p => p.DruckjobSubId == etikett.ID).Anzahl;
+                // A stored line with no matching position keeps its stored count.
+                var position = item.BelegerfassungEtikettendruckPositionen.FirstOrDefault(p => p.DruckjobSubId == etikett.ID);
+                if (position != null)
+                    etikett.AnzahlEtiketten = position.Anzahl;
             }
             // The update runs once for the whole reloaded list, so counts change only for lines
             // that exist in the database now, not for positions added on the client.
@@ -309,7 +310,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
         /// <returns></returns>
         private bool PrintDruckjobEinzel(List<Entities.DruckArtikelItem> druckEtikettenList)
         {
-            bool status = false;
+            bool status = druckEtikettenList.Count > 0;
             try
             {
                 foreach (Entities.DruckArtikelItem etikett in druckEtikettenList)
@@ -329,9 +330,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                         Printer = etikett.DruckerName
                     };
                     PrintEngine dObject = new PrintEngine();
-                    // Each call overwrites status, so the returned value reflects only the last
-                    // line printed. An empty list returns false.
-                    status = dObject.PrintReport(_mandant, druckConfig, skParams, "Abf");
+                    // Every line is printed, and the returned value is true only if all lines
+                    // printed. An empty list returns false.
+                    status = dObject.PrintReport(_mandant, druckConfig, skParams, "Abf") && status;
                 }
                 return status;
             }
