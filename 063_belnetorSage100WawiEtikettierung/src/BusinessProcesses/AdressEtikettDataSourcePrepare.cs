@@ -69,7 +69,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.BusinessProcesses
                     // postcode and city are all non-blank. Otherwise the Anschrift formatted just
                     // above stays.
                     if ( !string.IsNullOrWhiteSpace(sPostStrasse) && !string.IsNullOrWhiteSpace(sPostLand) &&  !string.IsNullOrWhiteSpace(sPostPlz) &&  !string.IsNullOrWhiteSpace(sPostOrt))
-                        row["Anschrift"] = Mandant.AdressManager.AdressFormatter.Format(7, sAnrede, sName1, sName2, sZusatz, string.Empty, sPostStrasse, sPostLand, sPostPlz, sPostOrt, false);
+                        row["Anschrift"] = Mandant.AdressManager.AdressFormatter.Format(7, sAnrede, sName1, sName2, sPostZusatz, string.Empty, sPostStrasse, sPostLand, sPostPlz, sPostOrt, false);
                     //else default to Lieferanschrift
                 }
 
