@@ -77,6 +77,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataContainers
             item.ArtikelVariantenItems.ForEach(p => newItem.ArtikelVariantenItems.Add(p));
             newItem.ConfigItems = new DataContainerSet<MenuEtikettendruckConfigItem>();
             item.ConfigItems.ForEach(p => newItem.ConfigItems.Add(p));
+            newItem.ArtikelChargenItemsFreeInput = new DataContainerSet<MenuEtikettendruckChargenSerienNrItem>();
+            item.ArtikelChargenItemsFreeInput.ForEach(p => newItem.ArtikelChargenItemsFreeInput.Add(p));
+            newItem.ArtikelSeriennummernItemsFreeInput = new DataContainerSet<MenuEtikettendruckChargenSerienNrItem>();
+            item.ArtikelSeriennummernItemsFreeInput.ForEach(p => newItem.ArtikelSeriennummernItemsFreeInput.Add(p));
 
             // Identity and tracking state come from item too, so the result carries item's key,
             // UUID and version stamp.
