@@ -678,7 +678,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataServices
 
         /// <summary>
         /// Only configuration rows read back the version stamp. The connection, job and sub-job ids
-        /// are read with ToInt16, while FillDto writes them as int.
+        /// are read with ToInt32, matching how FillDto writes them as int.
         /// </summary>
         private static void FillBoMenuEtikettendruckConfig(MenuEtikettendruckConfigItem bo, DataContainer dto)
         {
@@ -688,9 +688,9 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.DataServices
 
 
             if (dto.ContainsField("Mandant")) bo.Mandant = Conversion.ToInt16(dto["Mandant"]);
-            if (dto.ContainsField("ConnId")) bo.ConnId = Conversion.ToInt16(dto["ConnId"]);
-            if (dto.ContainsField("DruckjobId")) bo.DruckjobId = Conversion.ToInt16(dto["DruckjobId"]);
-            if (dto.ContainsField("DruckjobSubId")) bo.DruckjobSubId = Conversion.ToInt16(dto["DruckjobSubId"]);
+            if (dto.ContainsField("ConnId")) bo.ConnId = Conversion.ToInt32(dto["ConnId"]);
+            if (dto.ContainsField("DruckjobId")) bo.DruckjobId = Conversion.ToInt32(dto["DruckjobId"]);
+            if (dto.ContainsField("DruckjobSubId")) bo.DruckjobSubId = Conversion.ToInt32(dto["DruckjobSubId"]);
             if (dto.ContainsField("Artikelnummer")) bo.Artikelnummer = Conversion.ToString(dto["Artikelnummer"], false);
             if (dto.ContainsField(KeyField3)) bo.AuspraegungId = Conversion.ToInt32(dto[KeyField3]);
             if (dto.ContainsField("Matchcode")) bo.Matchcode = Conversion.ToString(dto["Matchcode"], false);
