@@ -187,10 +187,12 @@ public class DruckerBerichtZuordnungManager
                 tran.Commit();
             inTransaction = false;
         }
-        catch
+        catch (Exception ex)
         {
             if (inTransaction)
                 tran.Rollback();
+            _errors.AppendException(ex);
+            throw;
         }
         return item;
     }
