@@ -264,6 +264,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
             catch (Exception e)
             {
                 TraceLog.LogException(e);
+                throw;
             }
 
             return grundlagenItem;
