@@ -50,8 +50,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacroProcesses
                 // limit on that side.
                 if (lagerplatzVon > 0) reportParams.Add(new NamedParameter() { Name = "rpLagerplatzVon", DataType = DataTypeSimple.Int, Value = lagerplatzVon.ToString() });
                 if (lagerplatzBis > 0) reportParams.Add(new NamedParameter() { Name = "rpLagerplatzBis", DataType = DataTypeSimple.Int, Value = lagerplatzBis.ToString() });
-                if (!String.IsNullOrWhiteSpace(lagerVon)) reportParams.Add(new NamedParameter() { Name = "rpLagerVon", DataType = DataTypeSimple.Bool, Value = lagerVon.ToString() });
-                if (!String.IsNullOrWhiteSpace(lagerBis)) reportParams.Add(new NamedParameter() { Name = "rpLagerBis", DataType = DataTypeSimple.Bool, Value = lagerBis.ToString() });
+                if (!String.IsNullOrWhiteSpace(lagerVon)) reportParams.Add(new NamedParameter() { Name = "rpLagerVon", DataType = DataTypeSimple.String, Value = lagerVon.ToString() });
+                if (!String.IsNullOrWhiteSpace(lagerBis)) reportParams.Add(new NamedParameter() { Name = "rpLagerBis", DataType = DataTypeSimple.String, Value = lagerBis.ToString() });
 
                 // Standard-properties für den Aufruf der Druckfunktion
                 var druckConfig = new DruckConfig
