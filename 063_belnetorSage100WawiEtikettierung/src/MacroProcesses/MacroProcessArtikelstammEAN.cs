@@ -68,15 +68,16 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacroProcesses
 
           if (eanNummer == eanNummerArtStamm)
           {
-            // Replaces the last digit with "1" and recomputes the whole number via
-            // EANCreateComplete, so the result differs from the master EAN.
-            eanNummer = eanNummer.Left(eanNummer.Length - 1) + ("1");
+            // Advances the digits before the check digit by one and recomputes the whole number
+            // via EANCreateComplete, so the result differs from the master EAN.
+            string eanBasis = eanNummer.Left(eanNummer.Length - 1);
+            eanNummer = (long.Parse(eanBasis) + 1).ToString().PadLeft(eanBasis.Length, '0') + ("1");
             eanNummer = EANFunctions.EANCreateComplete(eanNummer);
           }
 
           bool isUsedEAN = true;
           // Repeats until no row for this client, article, variant and EAN exists; each retry
-          // applies the same last-digit rewrite.
+          // advances the digits before the check digit by one.
           while (isUsedEAN)
           {
             string whereClauseEANPruefung = string.Format("{0} = {1} AND {2} = {3} AND {4} = {5} AND {6} = {7}"
@@ -88,7 +89,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacroProcesses
             isUsedEAN = this.Mandant.MainDevice.GenericConnection.Lookup.RowExists("EANNummer", "abaArtikelEAN WITH(READUNCOMMITTED)", whereClauseEANPruefung);
             if (isUsedEAN)
             {
-              eanNummer = eanNummer.Left(eanNummer.Length - 1) + ("1");
+              string eanBasis = eanNummer.Left(eanNummer.Length - 1);
+              eanNummer = (long.Parse(eanBasis) + 1).ToString().PadLeft(eanBasis.Length, '0') + ("1");
               eanNummer = EANFunctions.EANCreateComplete(eanNummer);
             }
           }
