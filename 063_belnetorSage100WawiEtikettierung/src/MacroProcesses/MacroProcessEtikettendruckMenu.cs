@@ -152,14 +152,13 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacroProcesses
                         {
                             if (chargeSerienNrDrucken)
                             {
-                                // Printing needs a value of 2 or more. The menu fields open from 1
-                                // upward, so an article with ChargenpflichtValue 1 shows the
-                                // checkbox but never prints batches here.
-                                if ((artikelItem.ChargenpflichtValue >= 2))
+                                // Printing needs a value of 1 or more, matching the menu fields,
+                                // which open from 1 upward.
+                                if ((artikelItem.ChargenpflichtValue >= 1))
                                 {
                                     druckCharge = true;
                                 }
-                                if ((artikelItem.NachweispflichtValue >= 2))
+                                if ((artikelItem.NachweispflichtValue >= 1))
                                 {
                                     druckSerienNr = true;
                                 }
