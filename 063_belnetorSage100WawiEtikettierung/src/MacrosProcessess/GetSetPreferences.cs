@@ -57,8 +57,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacrosProcessess
           default:
             break;
         }
-        // Read and write swallow their own exceptions, so a failure inside them never reaches here
-        // as a cancel.
+        // Read and write log and rethrow their own exceptions, so a failure inside them reaches the
+        // catch below as a cancel.
         cancel = false;
         cancelMessage = string.Empty;
         return parameters;
@@ -111,6 +111,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacrosProcessess
       catch (Exception ex)
       {
         TraceLog.LogError($"Fehler beim Lesen der Präferenzen für das Selektions-Element '{formName}'. {ex.Message}");
+        throw;
       }
     }
 
@@ -142,6 +143,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData.MacrosProcessess
       catch (Exception ex)
       {
         TraceLog.LogError($"Fehler beim Schreiben der Präferenzen für das Selektions-Element '{formName}'. {ex.Message}");
+        throw;
       }
     }
 
