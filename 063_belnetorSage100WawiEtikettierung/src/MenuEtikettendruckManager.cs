@@ -978,6 +978,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                                     return false; //Es muss mindestens 1 Variante vorliegen vlg. StruktFilter
 
                                 item.ArtikelVariantenItems.ForEach(p => anzahlSubItems += p.Menge);
+                                if (item.Anzahl != anzahlSubItems)
+                                    return false;
                             }
                             else if (!item.ChargeSerienNrDrucken && item.NurGrundartikel)
                             {
@@ -1051,14 +1053,14 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
         /// </summary>
         public void ExecutePreparePrint(DataContainers.MenuEtikettendruckItem item)
         {
-            // With both ranges set, PreparePrintArtikel is also reached again by the group block
-            // below.
+            // With both ranges set, this block alone prepares the article labels for base article
+            // mode.
             if (!string.IsNullOrWhiteSpace(item.ArtikelgruppeVon) && !string.IsNullOrWhiteSpace(item.ArtikelgruppeBis) && !string.IsNullOrWhiteSpace(item.ArtikelnummerVon) && !string.IsNullOrWhiteSpace(item.ArtikelnummerBis))
                 #region [V01] Datenbankwerte Artikelstamm
                 PreparePrintArtikel(item);
                 #endregion
 
-            if (!string.IsNullOrWhiteSpace(item.ArtikelgruppeVon) && !string.IsNullOrWhiteSpace(item.ArtikelgruppeBis))
+            else if (!string.IsNullOrWhiteSpace(item.ArtikelgruppeVon) && !string.IsNullOrWhiteSpace(item.ArtikelgruppeBis))
             {
                 #region [V02.01] Datenbankwerte Artikelstamm
                 PreparePrintArtikel(item);
@@ -1069,8 +1071,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 
             if (!string.IsNullOrWhiteSpace(item.ArtikelnummerVon) && !string.IsNullOrWhiteSpace(item.ArtikelnummerBis))
             {
-                // Order matters: each branch reads the two flags only, so exactly one of the four
-                // modes below runs for an article range.
+                // Order matters: each branch reads the two flags, and the base article branch also
+                // the group range, so at most one of the four modes below runs for an article range.
                 if (item.ChargeSerienNrDrucken && item.NurGrundartikel)
                     #region [V03.01] Datenbankwerte Charge/Seriennr.
                     PreparePrintChargenSeriennummern(item);
@@ -1088,7 +1090,7 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                     PreparePrintArtikelvarianten(item);
                 #endregion
 
-                if (!item.ChargeSerienNrDrucken && item.NurGrundartikel)
+                if (!item.ChargeSerienNrDrucken && item.NurGrundartikel && (string.IsNullOrWhiteSpace(item.ArtikelgruppeVon) || string.IsNullOrWhiteSpace(item.ArtikelgruppeBis)))
                     #region [V05.01] Berechnete Standardwerte aus dem Stamm und aus der Druckkonfigurationstabelle
                     PreparePrintArtikel(item);
                 #endregion
@@ -1115,9 +1117,11 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
 
                 if (this._reportPrinterDefinition == ReportPrinterDefinition.Benutzer)
                 {
-                    // User mode saves only the first row's printer and report, and expects at
-                    // least one row in ConfigItems.
+                    // User mode saves only the first row's printer and report, and saves nothing
+                    // when ConfigItems is empty.
                     MenuEtikettendruckConfigItem dummyItem = item.ConfigItems.FirstOrDefault();
+                    if (dummyItem == null)
+                        return;
                     var etikettConfigItem = new EtikettConfig
                     {
                         Report = dummyItem.Bericht,
