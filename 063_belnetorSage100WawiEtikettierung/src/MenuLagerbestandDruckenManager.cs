@@ -207,11 +207,14 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                 configs = new List<EtikettConfig>();
 
             // Report, printer and preview are set only on the first config; any further configs
-            // keep their stored values. If no config is found, FirstOrDefault returns null here.
-            configs.FirstOrDefault().Report = bericht;
-            configs.FirstOrDefault().Printer = drucker;
-            configs.FirstOrDefault().Preview = vorschau;
-            configs.FirstOrDefault().StapelDruck = false;
+            // keep their stored values. If no config is found, nothing is set here.
+            if (configs.Count > 0)
+            {
+                configs.FirstOrDefault().Report = bericht;
+                configs.FirstOrDefault().Printer = drucker;
+                configs.FirstOrDefault().Preview = vorschau;
+                configs.FirstOrDefault().StapelDruck = false;
+            }
 
             // Any mode other than None, SerialNumbers or Chargen produces no items, but a print
             // job is still created and inserted.
