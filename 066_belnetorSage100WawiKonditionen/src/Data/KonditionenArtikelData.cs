@@ -10,11 +10,11 @@ namespace belnetor.Sage100.Wawi.Konditionen.Data
     public static class KonditionenArtikelData
     {
         /// <summary>
-        /// The key compares with =, which never matches NULL, so only rows with all five key
-        /// columns set can be matched. Hauptartikelgruppe and Vaterartikelgruppe are outside the
+        /// The key treats NULL in Artikelgruppe, Artikelnummer and AuspraegungID as equal to NULL,
+        /// so rows with empty key columns are matched too. Hauptartikelgruppe and Vaterartikelgruppe are outside the
         /// key.
         /// </summary>
-        private static readonly string UpsertStatement = SqlBuilder.GetSqlUpsertString(new KonditionArtikelItem(), "abaKonditionArtikel", "Mandant = @Mandant and KonditionID = @KonditionID and Artikelgruppe = @Artikelgruppe and Artikelnummer = @Artikelnummer and AuspraegungID = @AuspraegungID");
+        private static readonly string UpsertStatement = SqlBuilder.GetSqlUpsertString(new KonditionArtikelItem(), "abaKonditionArtikel", "Mandant = @Mandant and KonditionID = @KonditionID and (Artikelgruppe = @Artikelgruppe or (Artikelgruppe is null and @Artikelgruppe is null)) and (Artikelnummer = @Artikelnummer or (Artikelnummer is null and @Artikelnummer is null)) and (AuspraegungID = @AuspraegungID or (AuspraegungID is null and @AuspraegungID is null))");
 
         private const string _clause = "Mandant = @Mandant and KonditionID = @KonditionID and Artikelgruppe = @Artikelgruppe and Artikelnummer = @Artikelnummer and AuspraegungID = @AuspraegungID";
 
