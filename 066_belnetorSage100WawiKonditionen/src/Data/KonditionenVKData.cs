@@ -74,16 +74,16 @@ namespace belnetor.Sage100.Wawi.Konditionen.Data
         }
 
         /// <summary>
-        /// Replaces the stored conditions. Rows of all item and instruction lines are deleted
-        /// first, then document-level rows are inserted with BelPosID 0 and line rows with the line
+        /// Replaces the stored conditions. Document-level rows and rows of all item and instruction
+        /// lines are deleted first, then document-level rows are inserted with BelPosID 0 and line rows with the line
         /// handle. Running it twice therefore leaves no duplicates for those lines.
         /// </summary>
         public static void Insert(Mandant man, Beleg beleg)
         {
-            const string deleteSql = "delete from abaKondVKBelPos where Mandant = @mandant and BelPosId IN @belPosIds";
+            const string deleteSql = "delete from abaKondVKBelPos where Mandant = @mandant and (BelPosId IN @belPosIds or (BelId = @belId and BelPosId = 0))";
             var posList = beleg.Positionen.Where(p => p.Positionstyp == Positionstyp.Instruktion || p.Positionstyp == Positionstyp.Artikel).ToList();
             var belPosIds = posList.Select(p => p.Handle).ToArray();
-            man.MainDevice.Execute(deleteSql, new { mandant = man.Id, belPosIds });
+            man.MainDevice.Execute(deleteSql, new { mandant = man.Id, belPosIds, belId = beleg.Handle });
             // Built once from the entity's properties, leaving out the listed columns, and reused
             // for every row below.
             var insertSql = SqlBuilder.GetSqlInsertString<KonditionAbfItem>(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), "abaKondVKBelPos", null!, "KonditionListeID,KonditionGruppe");
