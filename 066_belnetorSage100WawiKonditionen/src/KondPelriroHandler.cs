@@ -25,7 +25,7 @@ namespace belnetor.Sage100.Wawi.Konditionen
         /// </summary>
         public static decimal GetSteuerSatz(Renlarex.OfficeLine.Engine.Mandant man, short steuercode)
         {
-            const string sql = "select Steuersatz from ELBELORSteuertabelle WITH(Readuncommitted) where Land = '*' and Steuercode = @steuercode";
+            const string sql = "select Steuersatz from ELBELORSteuertabelle WITH(Readuncommitted) where Mandant = @manId and Land = '*' and Steuercode = @steuercode";
             var ret = man.MainDevice.ExecuteScalar<short>(sql, new {manId = man.Id, steuercode = steuercode});
             return (decimal) ret;
         }
@@ -60,6 +60,7 @@ namespace belnetor.Sage100.Wawi.Konditionen
                 foreach (var kond in pelriroAbfList)
                 {
                     var pelriro = new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man);
+                    man.ApplicationStateInfo.Clear();
                     if (!pelriro.IsDeletable(kond.Tan.Value))
                     {
                         // Error 1201 means the booking was never saved, so there is nothing to
