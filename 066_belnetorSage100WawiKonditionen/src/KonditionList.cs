@@ -46,12 +46,12 @@ namespace belnetor.Sage100.Wawi.Konditionen
         {
             // types to compare
             var toCheckList = konditionTypes == null ? this.ToList() : this.Where(k => konditionTypes.Contains(k.KonditionTyp.GetValueOrDefault())).ToList();
-            // The filtered count is compared with all of identicalTo, unfiltered, so identicalTo
-            // must already hold only the requested types.
-            if (toCheckList.Count != identicalTo.Count) return false;
+            var otherList = konditionTypes == null ? identicalTo.ToList() : identicalTo.Where(k => konditionTypes.Contains(k.KonditionTyp.GetValueOrDefault())).ToList();
+            // Both lists are filtered to the requested types before their counts are compared.
+            if (toCheckList.Count != otherList.Count) return false;
             // Only checks that each KonditionID here also occurs in identicalTo, so duplicate IDs
             // can let two differing lists pass.
-            if (toCheckList.Where(p => !identicalTo.Any(l => p.KonditionID == l.KonditionID)).Any()) return false;
+            if (toCheckList.Where(p => !otherList.Any(l => p.KonditionID == l.KonditionID)).Any()) return false;
             return true;
         }
 
