@@ -167,7 +167,7 @@ namespace belnetor.Sage100.Wawi.Konditionen
                         tmpK.BasisEW = k.Sum(a => a.BasisEW);
                         return tmpK;
                     }
-                ).OrderBy(k => k.Ebene).ThenBy(k => k.Ebene);
+                ).OrderBy(k => k.Ebene).ThenBy(k => k.KonditionID);
 
             return kond;
         }
@@ -251,7 +251,11 @@ namespace belnetor.Sage100.Wawi.Konditionen
             }
 
             var txtPos = GetFussText(man, positionen);
-            if (string.IsNullOrWhiteSpace(txtPos)) return null;
+            if (string.IsNullOrWhiteSpace(txtPos))
+            {
+                if (pos.Handle > 0) beleg.PositionenDeleted.Add(pos);
+                return null;
+            }
 
             pos.Langtext = String.Format("{0}", Properties.Resources.KondCaptionGroupFuss) + "\r\n";
             pos.Langtext += txtPos;
