@@ -299,8 +299,9 @@ namespace belnetor.Sage100.Wawi.Konditionen
 
     private static void CalculateKonditionenSonderpreis(Mandant man, Beleg beleg, BelegPosition pos, KonditionList konds)
     {
-      // Special prices are only looked up for documents without a predecessor.
-      if (beleg.HandleReferenzbeleg != 0)
+      // Special prices are only looked up for documents without a predecessor, unless a full
+      // re-init was requested (ReinitKonditionen writes -1).
+      if (beleg.HandleReferenzbeleg != 0 && !(pos.GARRITIXProperties.ExistParameter("belnetorKonditionenManuell") && pos.GARRITIXProperties.ShortValues["belnetorKonditionenManuell"].ToInt16() == -1))
         return;
 
       if (konds.Any(k => k.KonditionTyp == Constants.KonditionTyp.SonderPreis) == false)
@@ -709,10 +710,10 @@ namespace belnetor.Sage100.Wawi.Konditionen
       try
       {
         // Sets a default so the indexer below reads 0 instead of failing on a missing key.
-        if (belPos.GARRITIXProperties.ExistParameter("belnetorStaffelKonditionenCalculate") == false)
-          belPos.GARRITIXProperties.IntegerValues["belnetorStaffelKonditionenCalculate"] = 0;
+        if (belPos.Parent.GarritixProperties.ExistParameter("belnetorStaffelKonditionenCalculate") == false)
+          belPos.Parent.GarritixProperties.IntegerValues["belnetorStaffelKonditionenCalculate"] = 0;
 
-        if (belPos.GARRITIXProperties.IntegerValues["belnetorStaffelKonditionenCalculate"].ToBoolean() == true)
+        if (belPos.Parent.GarritixProperties.IntegerValues["belnetorStaffelKonditionenCalculate"].ToBoolean() == true)
           return;
 
         CalculateBelegKonditionen(man, belPos.Parent);
