@@ -263,7 +263,11 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                     PreisherkunftItem it = itemCollection[i];
                     PreisherkunftItem prev = it.GetPreviousItem(itemCollection);
                     if (prev == null)
+                    {
+                        if (it == this)
+                            break;
                         continue;
+                    }
 
                     // When resuming partway down the list, the running total starts from the total
                     // of the row just before startIndex.
@@ -293,10 +297,9 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                         case PreisherkunftTyp.BelegErgebnis2:
                             break;
                         default:
-                            // The message shows this row's Preisherkunft, not that of the row that
-                            // failed.
+                            // The message shows the Preisherkunft of the row that failed.
                             throw new OfficeLineException(25020,
-                                string.Format("Preisherkunft '{0}' ist ungültig.", Preisherkunft));
+                                string.Format("Preisherkunft '{0}' ist ungültig.", it.Preisherkunft));
                     }
 
                     // Each row's total is its predecessor's total minus its own stored Abzug;
@@ -436,7 +439,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                 Bezeichnung = staffelKonditionEinzelpreis != null
                         ? "Kondition Staffelpreis '" + staffelKonditionEinzelpreis.BezeichnungListe + " " +
                           staffelKonditionEinzelpreis.BezeichnungGruppe + "'"
-                    : Bezeichnung = string.Format("Preisliste '{0}'", 0);
+                    : Bezeichnung = string.Format("Preisliste '{0}'", preisListBez);
 
                 decimal preis = ConversionHelper.ToDecimal(pos.UserProperties["USER_KondEinzelPreis"].Value);
                 decimal stKond = 0;
@@ -495,6 +498,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                     string text = string.Format("{0} '{1}' Pos. {2}", datailsItem.Belegart, belegnummer,
                         datailsItem.Position);
 
+                    Bezeichnung = text;
                     Betrag = datailsItem.Einzelpreis;
                     Prozentsatz = 0;
                     Abzug = 0;
@@ -679,7 +683,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                 // A new row has Ebene 0 after Clear, so this puts it one level above the previous
                 // level, or at 1 when there is none.
                 if (Ebene <= prevEbene)
-                    Ebene++;
+                    Ebene = (short) (prevEbene + 1);
 
                 ProzentsatzManuell = Prozentsatz;
                 Mengeneinheit = "%";
