@@ -551,6 +551,9 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                 }
                 switch (kond.KonditionTyp)
                 {
+                    case Constants.KonditionTyp.Verdeckt:
+                        Preisherkunft = PreisherkunftTyp.PosKonditionVerdeckt;
+                        break;
                     case Constants.KonditionTyp.RechnungsUnwirksam:
                         Preisherkunft = PreisherkunftTyp.PosKonditionRechnungsUnwirksam;
                         break;
@@ -625,15 +628,15 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                 {
                     case 1:
                         this.Bezeichnung = BelegPosition.Parent.Rabatttext1;
-                        Prozentsatz = BelegPosition.Parent.Rabattbetrag1;
+                        Prozentsatz = BelegPosition.Parent.Rabatt1;
                         break;
                     case 2:
                         this.Bezeichnung = BelegPosition.Parent.Rabatttext2;
-                        Prozentsatz = BelegPosition.Parent.Rabattbetrag2;
+                        Prozentsatz = BelegPosition.Parent.Rabatt2;
                         break;
                     case 3:
                         this.Bezeichnung = BelegPosition.Parent.Rabatttext3;
-                        Prozentsatz = BelegPosition.Parent.Rabattbetrag3;
+                        Prozentsatz = BelegPosition.Parent.Rabatt3;
                         break;
                 }
 
@@ -642,7 +645,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                 // alle oberen Ebenen sind immer vorher richtig vergeben worden oder Wert '0'
                 Int16 prevlev = LookupPrevEbene();
                 // alte Ebene kleiner als determinierte
-                if (this.Ebene <= prevlev) { this.Ebene++; };
+                if (this.Ebene <= prevlev) { this.Ebene = (short)(prevlev + 1); };
                 ProzentsatzManuell = this.Prozentsatz;
                 Mengeneinheit = "%";
                 RecalcAbzug();
