@@ -238,6 +238,8 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.DataServices
                 // Status and messages are copied into locals first, because BuildResultMessages
                 // takes them by ref while they are properties on the response.
                 BuildResultMessages(returnContainer, false, true, controlMessage, ref status, ref messages);
+                response.Status = status;
+                response.Messages = messages;
 
                 return response;
             }
