@@ -59,7 +59,7 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.RealTimeData.BusinessProcess
             pReqData.IntZentrale = ConversionHelper.ToString(CustomParameters.TryGetItem("pZentraleInt").Value);
             pReqData.Zentrale = ConversionHelper.ToString(CustomParameters.TryGetItem("pZentrale").Value);
             pReqData.Kontor = ConversionHelper.ToString(CustomParameters.TryGetItem("pKontor").Value);
-            pReqData.Inlet = ConversionHelper.ToString(CustomParameters.TryGetItem("pKundenbereich").Value);
+            pReqData.Inlet = ConversionHelper.ToString(CustomParameters.Count(p => p.Name == "pKundenbereich") == 0 ? null : CustomParameters.TryGetItem("pKundenbereich").Value);
 
 
             // Preparation runs for the current Mandant, and its outcome is signalled only through
