@@ -76,7 +76,7 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.RealTimeData.KundenhierarchieGr
             theRow.Fill("KontorMatchcode", KontorMatchcode);
             theRow.Fill("KundenbereichMatchcode", KundenbereichMatchcode);
             theRow.Fill("ZentraleMatchcode", ZentraleMatchcode);
-            theRow.Fill("IntZentraleMatchcode", IntZentraleMatchcode);
+            theRow.Fill("intZentraleMatchcode", IntZentraleMatchcode);
             theRow.Fill("activeFlag", activeFlag);
             theRow.Fill("Parent", Parent);
             return theRow;
@@ -332,6 +332,10 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.RealTimeData.KundenhierarchieGr
                     {
                         sqlCommand += "USER_Kunde = " + SqlStrings.ToSqlString(dragItem.Kundenbereich);
                     }
+                    else if (dragItem.Ebene == "Kunde")
+                    {
+                        sqlCommand += "Adresse = @adresse";
+                    }
                     else if (dragItem.Ebene == "[nicht zugeordnet]")
                     {
                         // An entry that is already unassigned has nothing stored. The empty
@@ -354,7 +358,7 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.RealTimeData.KundenhierarchieGr
                     // An empty command means there is nothing to write for this item.
                     if (!sqlCommand.IsEmpty())
                     {
-                        mandant.MainDevice.Execute(sqlCommand);
+                        mandant.MainDevice.Execute(sqlCommand, new { adresse = dragItem.Adressnummer });
                     }
                     // This saves the promoted target's new level keys to its own row. It has to
                     // run after the drag statement and once per item, because the target may have
