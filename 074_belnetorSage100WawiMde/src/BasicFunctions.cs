@@ -41,8 +41,7 @@ namespace belnetor.Sage100.Wawi.Mde
         {
             var where = new StringBuilder();
 
-            // With neither a recipient nor a positive process ID the filter stays empty and the
-            // lookup runs with no condition.
+            // With neither a recipient nor a positive process ID there is no customer to look up.
             if (!string.IsNullOrEmpty(mdeBeleg.Empfaenger))
                 where.AppendFormat("Mandant = {0} and Kto = {1}", man.Id, mdeBeleg.Empfaenger.ToSqlString());
             else if (mdeBeleg.VorgangID > 0)
@@ -51,6 +50,8 @@ namespace belnetor.Sage100.Wawi.Mde
                 where.AppendFormat(" AND Kto = (SELECT TOP 1 Empfaenger FROM KHKVKVorgaenge with (readuncommitted) WHERE Mandant = {0} AND VorId = {1})", man.Id, mdeBeleg.VorgangID);
 
             }
+            else
+                return false;
             // Any lookup failure is swallowed and treated as an RFID customer.
             try
             {
