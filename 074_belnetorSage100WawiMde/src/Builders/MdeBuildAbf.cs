@@ -1226,7 +1226,9 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                         ? platzHandle.GetValueOrDefault()
                         : belegPosition.ArtikelItem(Mandant).PlatzID.GetValueOrDefault(), 
                     Kurzbezeichnung = LagerData.LagerplatzToKurzbezeichnung(Mandant, 
-                        platzHandle ?? 0),
+                        platzHandle.GetValueOrDefault() != 0
+                            ? platzHandle.GetValueOrDefault()
+                            : belegPosition.ArtikelItem(Mandant).PlatzID.GetValueOrDefault()),
                     SeriennummernEintraege = new SeriennummernEintragCollection(),
                     ChargenCollection = new ChargenEintragCollection(),
                 }
@@ -1303,7 +1305,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                     var vorPos = vorgangPositions.FirstOrDefault(p => p.VorPosID == pos.VorgangspositionsHandle);
                     if (vorPos == null) continue;
                     if (Math.Abs(vorPos.GGBestellt.GetValueOrDefault()) <=
-                        Math.Abs(vorPos.GGGeliefert.GetValueOrDefault() + vorPos.GGRetour.GetValueOrDefault())) continue;
+                        Math.Abs(vorPos.GGGeliefert.GetValueOrDefault() - vorPos.GGRetour.GetValueOrDefault())) continue;
                     pos.MengeBasis = vorPos.GGBestellt.GetValueOrDefault() - vorPos.GGGeliefert.GetValueOrDefault() + 
                                      vorPos.GGRetour.GetValueOrDefault();
                 }
