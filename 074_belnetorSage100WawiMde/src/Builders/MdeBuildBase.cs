@@ -144,7 +144,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             foreach (var p in VorbereiteterBeleg.PositionenFlattern().Where(p => (p.PosType == MdePositionsType.Artikel || (int)p.PosType == 3001) && !string.IsNullOrWhiteSpace(p.Artikelnummer)))
             {
                 p.ArtikelItem = ArtikelData.Get(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), man.Id, p.Artikelnummer, true);
-                p.ArtikelVariantenItem = p.ArtikelItem.Varianten.Find(v => v.AuspraegungID == p.AuspraegungID);
+                p.ArtikelVariantenItem = p.ArtikelItem?.Varianten.Find(v => v.AuspraegungID == p.AuspraegungID);
                 // For stock-relevant document types, a missing origin storage place falls back to
                 // the position's storage place.
                 if (Lagerwirkung != Lagerwirkung.Lagerneutral && p.HerkunftsLPKennung.GetValueOrDefault() == 0) p.HerkunftsLPKennung = p.LagerPlatzID;
@@ -631,7 +631,7 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             {
                 // Only references with a position id that still lack the document id, preceding
                 // position, number or type are looked up.
-                foreach (var reference in refe.Referenzen.Where(b => b.ReferenzBelPosID != 0 && ((b.ReferenzBelID ?? 0) == 0 || b.VorPosID == 0 || string.IsNullOrWhiteSpace(b.Referenznummer) || string.IsNullOrWhiteSpace(b.ReferenzTyp))))
+                foreach (var reference in refe.Referenzen.Where(b => b.ReferenzBelPosID != 0 && ((b.ReferenzBelID ?? 0) == 0 || (b.VorPosID ?? 0) == 0 || string.IsNullOrWhiteSpace(b.Referenznummer) || string.IsNullOrWhiteSpace(b.ReferenzTyp))))
                 {
                     if (string.IsNullOrWhiteSpace(reference.ReferenzTyp))
                         reference.ReferenzTyp = VorbereiteterBeleg.ReferenzTyp;
