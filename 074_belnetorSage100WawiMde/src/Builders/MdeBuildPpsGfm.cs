@@ -105,10 +105,9 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
             //nullmenge datenset
             var nullMengen = IsNullMengeAllowed ? refs : refs.Where(b => b.MengeBasis != 0);
 
-            // The zero filter is applied again here, so references with MengeBasis 0 never get a
-            // GesamtRueckmeldung, pallets or packaging units, even when zero quantities are
-            // allowed.
-            nullMengen.Where(b => b.MengeBasis != 0)
+            // References with MengeBasis 0 get a GesamtRueckmeldung, pallets or packaging units
+            // only when zero quantities are allowed.
+            nullMengen
                 .ForEach(r =>
                 {
                     r.SetParameter("GesamtRueckmeldung", gesamtFm);
