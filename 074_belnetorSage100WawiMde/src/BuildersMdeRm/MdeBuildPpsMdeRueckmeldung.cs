@@ -463,7 +463,7 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
                     rueckmeldung.LohnKostenRuestenIst = Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(
                         Mandant, 1, rueckmeldung.Arbeitsplatznummer, 3);
                 }
-                else
+                else if (!string.IsNullOrWhiteSpace(rueckmeldung.Mitarbeiternummer))
                 {
                     rueckmeldung.LohnKostenRuestenIst =
                         Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceEinzelPreis(Mandant, 1,
