@@ -33,10 +33,8 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
 
                 // With no shipping method or no carrier on it the header stays empty, but
                 // positions are still processed below.
-                if (kopfVersender == null || string.IsNullOrWhiteSpace(kopfVersender.Versender))
-                    return;
-
-                beleg.UserProperties["USER_Spedition"].Value = kopfVersender.Versender;
+                if (kopfVersender != null && !string.IsNullOrWhiteSpace(kopfVersender.Versender))
+                    beleg.UserProperties["USER_Spedition"].Value = kopfVersender.Versender;
             }
 
             // zwingend, da DTC keine Kopf- und Positionsbelegsversand zu einem Beleg
@@ -58,10 +56,9 @@ namespace belnetor.Sage100.Wawi.Mde.Helpers
                 var posVersender = VersandartData.Get(mandant.MainDevice.RealConnection(), mandant.MainDevice.RealTransaction(), mandant.Id,
                     ConversionHelper.ToString(positionUserProperties["USER_Versand"].Value));
 
-                // A missing carrier ends the whole loop, so later positions are not stamped
-                // either.
+                // A missing carrier skips only this position; later positions are still stamped.
                 if (posVersender == null || string.IsNullOrWhiteSpace(posVersender.Versender))
-                    return;
+                    continue;
 
                 positionUserProperties["USER_Spedition"].Value = posVersender.Versender;
             }
