@@ -125,9 +125,9 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
                     return;
             }
             var belegIds = TelrirelVorgangData.GetBelege(mdeBuilder.Mandant, mdeBuilder.VorbereiteterBeleg.VorgangID ?? 0, belegart)?.ToList();
-            if ((belegIds)?.Count == 0)
+            if (belegIds == null || belegIds.Count == 0)
                 return;
-            // Takes the first document of the process. A null list from the lookup is not caught
+            // Takes the first document of the process. A null list from the lookup is caught
             // by the check above.
             mdeBuilder.VorbereiteterBeleg.ReferenzBelID = belegIds.FirstOrDefault();
         }
