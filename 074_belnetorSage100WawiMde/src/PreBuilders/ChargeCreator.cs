@@ -106,8 +106,8 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
         }
 
         /// <summary>
-        /// Fills missing batch values from the position's user fields; the creation date falls back
-        /// to the document date whenever no valid user value exists.
+        /// Fills missing batch values from the position's user fields; a missing creation date falls
+        /// back to the document date when no valid user value exists.
         /// </summary>
         public static void SetUserFieldsValues(MdeBelegPositionReferenz posRef, MdeBelegPositionReferenzCh posRefCh)
         {
@@ -123,7 +123,7 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
             {
                 posRefCh.ErstelltDatum = ConversionHelper.ToDateTime(posRef.Parent.UserDefinedFields["USER_ErstelltDatum"].Value);
             }
-            else
+            else if (!ConversionHelper.ToDateTime(posRefCh.ErstelltDatum).IsValidDate() && ConversionHelper.ToDateTime(posRef.Parent.Parent.Belegdatum).IsValidDate())
                 posRefCh.ErstelltDatum = posRef.Parent.Parent.Belegdatum.GetValueOrDefault();
         }
 
