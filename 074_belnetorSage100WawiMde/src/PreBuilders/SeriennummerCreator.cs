@@ -124,8 +124,8 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
 
         /// <summary>
         /// Fills empty values on the serial reference from the position's user fields. Existing
-        /// values are kept, except the creation date, which falls back to the document date
-        /// whenever no valid user value is available.
+        /// values are kept; a missing creation date falls back to the document date when no valid
+        /// user value is available.
         /// </summary>
         public static void SetUserFieldsValues(MdeBelegPositionReferenz posRef, MdeBelegPositionReferenzSn posRefSn)
         {
@@ -141,7 +141,7 @@ namespace belnetor.Sage100.Wawi.Mde.PreBuilders
             {
                 posRefSn.ErstelltDatum = ConversionHelper.ToDateTime(posRef.Parent.UserDefinedFields["USER_ErstelltDatum"].Value);
             }
-            else
+            else if (!ConversionHelper.ToDateTime(posRefSn.ErstelltDatum).IsValidDate())
                 posRefSn.ErstelltDatum = posRef.Parent.Parent.Belegdatum.GetValueOrDefault();
         }
     }
