@@ -120,9 +120,9 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
             for (var i = 0; i < bIdList.Length; i++)
             {
                 var belId = bIdList[i];
-                // A position belongs to a document when it contains "id::". Because this is a
-                // substring match, document 1 also matches "11::5".
-                posIdList.AddRange(pIdList.Where(bp => bp.Contains(belId + "::")));
+                // A position belongs to a document when it starts with "id::", so document 1 does
+                // not match "11::5".
+                posIdList.AddRange(pIdList.Where(bp => bp.StartsWith(belId + "::", StringComparison.Ordinal)));
             }
             return string.Join(",", posIdList);
         }
