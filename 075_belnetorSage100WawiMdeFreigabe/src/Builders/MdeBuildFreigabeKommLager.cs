@@ -90,23 +90,28 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
         }
 
         /// <summary>
-        /// Errors is not reset here, but each inner call resets it, so after the loop it shows only
-        /// the last record's outcome plus any exception caught here.
+        /// Each inner call resets Errors, so the outcomes of all records are gathered and Errors
+        /// then shows them together plus any exception caught here.
         /// </summary>
         public void BelegFreigabe(int[] kommLagerId)
         {
+            var allErrors = new ApplicationStateInfo();
             try
             {
                 var kLager = MdeKommLagerPropertyData.Get(this.Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), Mandant.Id, kommLagerId) ??
                     throw new OfficeLineException("Datensätze für 'Kommissionierlager füllen' nicht gefunden.");
 
                 foreach (var item in kLager)
+                {
                     BelegFreigabe(item);
+                    Errors.CopyTo(allErrors);
+                }
             }
             catch (Exception exc)
             {
-                Errors.AppendException(exc);
+                allErrors.AppendException(exc);
             }
+            Errors = allErrors;
         }
 
         /// <summary>
