@@ -101,13 +101,12 @@ namespace belnetor.Sage100.Wawi.Mde.Jobs
             {
                 try
                 {
+                    // PrepareIntern sets this key's flags on the config before the builder reads it.
+                    PrepareIntern(mdeFreigabeKey);
                     // The builder is created inside the try, so a failure in the factory is caught
                     // and logged against this key alone.
                     _builder = MdeBuildFreigabeFactory.CreateMdeBuildFreigabe(Mandant, _mdeBuildFreigabeConfig);
                     ValidateIntern(mdeFreigabeKey, mdeBelegkennzeichenDestination);
-                    // PrepareIntern changes the builder's config, which is one more reason the
-                    // builder cannot be shared between keys.
-                    PrepareIntern(mdeFreigabeKey);
                     ExecuteIntern(mdeFreigabeKey);
                     PrintIntern();
                 }catch(Exception ex)
@@ -143,10 +142,10 @@ namespace belnetor.Sage100.Wawi.Mde.Jobs
         {
             // A comma in BelIdList marks several documents released together. For example, "12,15"
             // sets Sammelfreigabe and "12" does not.
-            _builder.MdeBuildFreigabeConfig.Sammelfreigabe = mdeFreigabeKey.BelIdList.Contains(',');
-            // After ValidateIntern the destination is always filled in, so this flag is set to
-            // false for keys processed in this loop.
-            _builder.MdeBuildFreigabeConfig.MdeBelegkennzeichenChangeAllowed =
+            _mdeBuildFreigabeConfig.Sammelfreigabe = mdeFreigabeKey.BelIdList.Contains(',');
+            // This runs before ValidateIntern fills in a default destination, so the flag is set
+            // for keys that arrive without one.
+            _mdeBuildFreigabeConfig.MdeBelegkennzeichenChangeAllowed =
                 string.IsNullOrWhiteSpace(mdeFreigabeKey.MdeBelegkennzeichenDestination);
         }
 
@@ -174,9 +173,9 @@ namespace belnetor.Sage100.Wawi.Mde.Jobs
         {
             //Beleg laden, da ggf. Errors noch vom zuvor bear. Beleg sind
             var beleg = new Beleg(Mandant, (Erfassungsart)belegKey.Erfassungsart);
-            // For a combined release, BelIdList contains commas, so converting it to a single int
-            // may fail or load the wrong document.
-            if (!beleg.Load(ConversionHelper.ToInt32(belegKey.BelIdList)))
+            // For a combined release, BelIdList contains commas, so the first id is used to load
+            // the document.
+            if (!beleg.Load(ConversionHelper.ToInt32(belegKey.BelIdList.Split(',')[0].Trim())))
                 throw new OfficeLineException(25020,
                     beleg.Errors.GetDescriptionSummary());
             
