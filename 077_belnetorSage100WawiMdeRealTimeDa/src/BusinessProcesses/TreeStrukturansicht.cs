@@ -212,10 +212,11 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.BusinessProcesses
         {
             var result = new RowSet();
 
-            // This item is not null-checked, but the text method returns an empty string for
-            // unhandled position types and for node names it does not know. A null row would then
-            // be added to the result.
+            // The text method returns an empty string for unhandled position types and for node
+            // names it does not know. A position without a text is then left out.
             var item = GetItem(belegPosition, parent, "MdeBelegPosition", recordKey, saveMode, selektionSubNodes);
+            if (item == null)
+                return result;
             result.Add(item);
             var parentKey = item.KeyValue;
 
@@ -294,11 +295,15 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.BusinessProcesses
 
             if (!string.IsNullOrWhiteSpace(belegPosition.MdeFehler))
             {
-                result.Add(GetItem(belegPosition, parentKey, "MdeBelegPosition.Fehler", recordKey, saveMode, selektionSubNodes));
+                item2 = GetItem(belegPosition, parentKey, "MdeBelegPosition.Fehler", recordKey, saveMode, selektionSubNodes);
+                if (item2 != null)
+                    result.Add(item2);
             }
             if (!string.IsNullOrWhiteSpace(belegPosition.MdeWarnungen))
             {
-                result.Add(GetItem(belegPosition, parentKey, "MdeBelegPosition.Warnungen", recordKey, saveMode, selektionSubNodes));
+                item2 = GetItem(belegPosition, parentKey, "MdeBelegPosition.Warnungen", recordKey, saveMode, selektionSubNodes);
+                if (item2 != null)
+                    result.Add(item2);
             }
 
             return result;
@@ -730,8 +735,8 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.BusinessProcesses
                     if (posRef.VorPosID.GetValueOrDefault() != 0)
                     {
                         // Any reference type other than "EK" is treated as sales. A null
-                        // ReferenzTyp throws here.
-                        var erfArt = posRef.ReferenzTyp.ToUpper() == "EK" ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf;
+                        // ReferenzTyp counts as sales as well.
+                        var erfArt = posRef.ReferenzTyp?.ToUpper() == "EK" ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf;
                         var vp = TelrirelVorgangData
                             .GetVorgangPositionsByVorPosId(Mandant, erfArt, posRef.VorPosID.GetValueOrDefault())
                             .FirstOrDefault();
@@ -767,8 +772,8 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.BusinessProcesses
                         // "FA" references look up the position number in production data, and all
                         // others in the goods-management document data, with "EK" meaning
                         // purchasing.
-                        var posnr = posRef.ReferenzTyp.ToUpper() == "FA" ? BuildPpsData.GetPositionsnummer(Mandant, posRef.ReferenzBelID.GetValueOrDefault(), posRef.ReferenzBelPosID) :
-                                                                           BuildAbfData.GetPositionsnummer(Mandant, posRef.ReferenzBelID.GetValueOrDefault(), posRef.ReferenzBelPosID, posRef.ReferenzTyp.ToUpper() == "EK" ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
+                        var posnr = posRef.ReferenzTyp?.ToUpper() == "FA" ? BuildPpsData.GetPositionsnummer(Mandant, posRef.ReferenzBelID.GetValueOrDefault(), posRef.ReferenzBelPosID) :
+                                                                           BuildAbfData.GetPositionsnummer(Mandant, posRef.ReferenzBelID.GetValueOrDefault(), posRef.ReferenzBelPosID, posRef.ReferenzTyp?.ToUpper() == "EK" ? Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Einkauf : Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf);
                         return GetItemText("Referenz-BelPosID", posRef.ReferenzBelPosID.ToString(), "Pos.: " + posnr);
                     }
                     return string.Empty;
