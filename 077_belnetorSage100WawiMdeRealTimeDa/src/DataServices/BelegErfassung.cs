@@ -228,8 +228,8 @@ where pp.Mandant = @Mandant AND p.PalID = @palId";
                     mdePosRef.Paletten[0].StID = vsePos.StID;
                 }
 
-                vsePos.Menge = mdePosRef.Menge;
-                vsePos.MengeBasis = mdePosRef.MengeBasis;
+                mdePosRef.Paletten[0].Menge = mdePosRef.Menge;
+                mdePosRef.Paletten[0].MengeBasis = mdePosRef.MengeBasis;
             }
         }
 
@@ -267,11 +267,11 @@ where pp.Mandant = @Mandant AND p.PalID = @palId";
                     if (string.IsNullOrWhiteSpace(mdePos.Mengeneinheit)) ChangeMengeneinheit(mdePos, ArtikelMengenart.Verkaufsmengeneinheit);
                     if (string.IsNullOrWhiteSpace(mdePos.Mengeneinheit)) ChangeMengeneinheit(mdePos, ArtikelMengenart.Basismengeneinheit);
                     break;
-                // The storage unit branch sets no conversion factor; the previous MengeUmrechnung
-                // stays in place.
+                // The storage unit branch uses the storage-to-base conversion factor.
                 case ArtikelMengenart.Lagermengeneinheit:
                     mdePos.Mengeneinheit   = artikel.Lagermengeneinheit;
                     mdePos.MengeNKS        = artikel.DezimalstellenLager.GetValueOrDefault();
+                    mdePos.MengeUmrechnung = artikel.UmrechnungsFaktorLME.GetValueOrDefault() != 0 ? artikel.UmrechnungsFaktorLME.GetValueOrDefault() : 1;
                     if (string.IsNullOrWhiteSpace(mdePos.Mengeneinheit)) ChangeMengeneinheit(mdePos, ArtikelMengenart.Basismengeneinheit);
                     break;
                 
@@ -389,7 +389,7 @@ where pp.Mandant = @Mandant AND p.PalID = @palId";
                 if (assi.LagerData.Lagerplaetze[i].PlatzHandle != platzHandle)
                     assi.LagerData.Lagerplaetze.RemoveAt(i);
             }
-            assi.LagerAufruferData.MengeGesamtLME = posRef.Parent.MengenCalculator.GetMenge(posRef.Menge.GetValueOrDefault(),
+            assi.LagerAufruferData.MengeGesamtLME = posRef.Parent.MengenCalculator.GetMenge(posRef.MengeBasis.GetValueOrDefault(),
                                                                                              ArtikelMengenart.Lagermengeneinheit);
             assi.MengenUmrechnung.MengeArt = (Renlarex.OfficeLine.Engine.ArtikelMengenart)ConversionHelper.ToInt16(posRef.Parent.MengeArt.GetValueOrDefault());
             assi.MengenUmrechnung.DezimalstellenBME = posRef.Parent.ArtikelItem.DezimalstellenBasis.GetValueOrDefault();
