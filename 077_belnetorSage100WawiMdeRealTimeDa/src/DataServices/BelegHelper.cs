@@ -116,7 +116,7 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
                 // A sub-position ID of 0 marks a top-level position, which is removed from the
                 // parent list. Any other value removes only the matching sub-position from that
                 // position's SubPositionen.
-                if (mdePos.MdeBelPosStID == 0)
+                if ((mdePos.MdeBelPosStID ?? 0) == 0)
                 {
                     // Highlevel-Position/SubSet um Eintrag bereinigen
                     parentList.RemoveAt(parentIndex);
@@ -137,7 +137,7 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
             }
 
             // posRef != null
-            if (mdePos.MdeBelPosStID == 0)
+            if ((mdePos.MdeBelPosStID ?? 0) == 0)
             {
                 // Highlevel-Position/SubSet
                 RemoveReferenceAndPrune(curParentPos, posRef, () => parentList.RemoveAt(parentIndex));
