@@ -107,6 +107,8 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.DataServices
 
       mdeBelegPosition.Referenzen.ForEach(p =>
       {
+        container = new DataContainer();
+        ObjectToContainer(mdeBelegPosition, container, "POS_", positionPropertys);
         BelegErfassungPosition erfPos = BelegHelper.GetBelegErfassungPositionFromReferenzPosition(Mandant, p, hatPalettenLizenz);
         ObjectToContainer(erfPos, container, "POS_", erfPosPropertys);
 
