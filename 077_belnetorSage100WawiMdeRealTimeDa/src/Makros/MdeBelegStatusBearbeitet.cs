@@ -68,8 +68,8 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.Makros
                         {
                             // update Warnungen-Feld mit Hinweis, dass Status manuell gesetzt wurde
                             data.MdeWarnungen += string.IsNullOrWhiteSpace(data.MdeWarnungen) ? "" : "; ";
-                            // The format string opens a parenthesis but never closes it.
-                            data.MdeWarnungen += string.Format("Kennzeichen 'IstVerarbeitet' manuell gesetzt ({0:f} {1}", DateTime.Now, Mandant.GetMitarbeiternummer(Mandant.Benutzer.Name));
+                            // The format string encloses date and employee number in parentheses.
+                            data.MdeWarnungen += string.Format("Kennzeichen 'IstVerarbeitet' manuell gesetzt ({0:f} {1})", DateTime.Now, Mandant.GetMitarbeiternummer(Mandant.Benutzer.Name));
                         }
                         else
                         {
