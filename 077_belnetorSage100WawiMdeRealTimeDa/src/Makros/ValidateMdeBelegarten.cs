@@ -377,10 +377,11 @@ namespace belnetor.Sage100.Wawi.Mde.RealTimeData.Makros
 
                 // delete freigabe
                 buildFreigabe.BelegFreigabeDelete(freigabeKey);
-                // Errors from BelegFreigabeDelete do not throw, so they only set cancel here;
-                // cancelMessage stays empty in that case. Any exception raised before or during
+                // Errors from BelegFreigabeDelete do not throw, so they set cancel here and their
+                // texts become cancelMessage. Any exception raised before or during
                 // the delete goes to the catch instead and carries its message.
                 cancel = buildFreigabe.Errors.Count > 0;
+                if (cancel) cancelMessage = buildFreigabe.Errors.GetDescriptionSummary();
 
                 // result
                 return parameters;
