@@ -63,18 +63,19 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
             if (!posRef.Paletten.Any())
                 return false;
 
+            bool handled = false;
             // Only for inventory! 
             for (int i = posRef.Paletten.Count - 1; i >= 0; i--)
             {
                 MdeBelegPositionReferenzPal refPal = posRef.Paletten[i];
-                // The check looks at every pallet of the reference, not only refPal, so each pass
-                // can return the same instruction.
-                MdeInventurIgnoreReplaceInstruction instruction = CheckMultiplePaletteErfassung(posRef);
+                // The check looks only at refPal, so each pass gets the instruction for its own pallet.
+                MdeInventurIgnoreReplaceInstruction instruction = CheckPaletteErfassung(refPal);
 
-                // Null means no pallet of this reference is counted on an existing position; the
-                // loop stops and nothing more is changed.
+                // Null means this pallet is not counted on an existing position; it is skipped.
                 if (instruction == null)
-                    return false;
+                    continue;
+
+                handled = true;
 
                 if (instruction.Ignore)
                 {
@@ -97,18 +98,15 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
                         paletten.Remove(key);
                 }
             }
-            return true;
+            return handled;
         }
 
         /// <summary>
-        /// Finds the first existing count position that already holds one of this reference's
-        /// pallet lines, matched by Versandeinheit, Belegjahr and StID, and returns a replace
-        /// instruction for it; null if there is none.
+        /// Finds the first existing count position that already holds this pallet line, matched by
+        /// Versandeinheit, Belegjahr and StID, and returns a replace instruction for it; null if there is none.
         /// </summary>
-        private MdeInventurIgnoreReplaceInstruction CheckMultiplePaletteErfassung(MdeBelegPositionReferenz posRef)
+        private MdeInventurIgnoreReplaceInstruction CheckPaletteErfassung(MdeBelegPositionReferenzPal refPal)
         {
-            foreach (var refPal in posRef.Paletten)
-            {
                 List<IVBelegePositionenItem> ivPosList = _palMgrInventur.GetInventurePositionenMitPalette(refPal.Versandeinheit, refPal.Belegjahr);
 
                 foreach (var ivPos in ivPosList)
@@ -133,7 +131,6 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
                         return new MdeInventurIgnoreReplaceInstruction { ReplaceIVPos = ivPos2, ReplaceMengePositionItem = mengenPos, Ignore = false };
 
                 }
-            }
             return null;
         }
 
