@@ -71,7 +71,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
                     {
                         MengePositionItem menge = op.ToMengePosition();
                         LagerplatzBuchungContainer lb =
-                            LagerbuchungProvider.CreateLagerbuchung(Mandant, BewegungsartEntnahme, mdePos.ArtikelItem, mdePos.ArtikelVariantenItem, menge, mdePos.LagerPlatzID, IsNullMengeAllowed);
+                            LagerbuchungProvider.CreateLagerbuchung(Mandant, BewegungsartEntnahme, mdePos.ArtikelItem, mdePos.ArtikelVariantenItem, menge, op.ParentPalette.LagerplatzID.GetValueOrDefault(), IsNullMengeAllowed);
                         // Only the date part is kept, so the movement is dated by the document day
                         // without a time.
                         lb.Bewegungsdatum = mdePos.Parent.Belegdatum.GetValueOrDefault().Date;
