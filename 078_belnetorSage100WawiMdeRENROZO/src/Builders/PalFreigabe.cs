@@ -156,7 +156,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
 							FreigabeStatusNeu = this.FreigabeCommand,
 							StatusBenutzer = VorbereiteterBeleg.MdeErfasser,
 							StatusDatum = VorbereiteterBeleg.Belegdatum,
-							Grund = _grund,
+							Grund = grund,
 						    ReQueryNewStatus = false
 						};
 
