@@ -48,10 +48,9 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Builders
 			foreach (var palRef in VorbereiteterBeleg.PositionenFlattern().SelectMany(p => p.Referenzen).SelectMany(r => r.Paletten))
 			{
 				var zielPal = palRef.Palette();
-				// Returns instead of continuing: the first reference without a pallet ends
-				// collection, and later pallets are not reprinted.
+				// References without a pallet are skipped; later pallets are still collected.
 				if (zielPal == null)
-					return;
+					continue;
 
 				// Checking first keeps each pallet in the list only once.
 				if (!PalettenManager.ZielPaletten.Contains(zielPal.CollectionKey))
