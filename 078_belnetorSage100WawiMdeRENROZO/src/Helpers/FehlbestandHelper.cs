@@ -204,8 +204,8 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.Helpers
 				// Example: batch quantity 4, batch stock 1, so 3 are added to the batch.
 				return (item.MengeBasisCharge.GetValueOrDefault() - item.LagerbestandChargeMengeBasis.GetValueOrDefault());
 			}
-			// Books the negated remaining serial stock. Example: a remaining stock of -1 books 1.
-			return (decimal.Zero - item.LagerbestandSeriennummerMengeBasis.GetValueOrDefault());
+			// Books the one needed unit minus the remaining serial stock. Example: a remaining stock of 0 books 1.
+			return (decimal.One - item.LagerbestandSeriennummerMengeBasis.GetValueOrDefault());
 		}
 	}
 }
