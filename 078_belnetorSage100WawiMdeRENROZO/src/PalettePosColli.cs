@@ -65,9 +65,9 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
 
         public static void Upsert(Mandant man, Erfassungsart erfassungsart, IEnumerable<PalettePosColli> collies)
         {
-            // Only Lieferung writes to the VK table; every other capture type writes to the EK
-            // table. This differs from GetCollies, which picks EK only for Bestellen.
-            var sql = erfassungsart == Erfassungsart.Lieferung ? _insertStatementVK : _insertStatementEK;
+            // Only Bestellen writes to the EK table; every other capture type writes to the VK
+            // table. This matches GetCollies, which picks EK only for Bestellen.
+            var sql = erfassungsart == Erfassungsart.Bestellen ? _insertStatementEK : _insertStatementVK;
             foreach (var colli in collies)
             {
                 // One statement per colli, so a failure part-way leaves the earlier rows written
@@ -174,7 +174,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
 
         private static List<PalettePosColli> GetColliesRecursive(Mandant man, BelegStueckliste stck)
         {
-            var colliList = GetCollies(man, stck);
+            var colliList = new List<PalettePosColli>(GetCollies(man, stck));
             foreach (var strckStck in stck.Stuecklisten) colliList.AddRange(GetColliesRecursive(man, strckStck));
             return colliList;
         }
