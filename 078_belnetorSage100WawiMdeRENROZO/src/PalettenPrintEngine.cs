@@ -209,7 +209,10 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
                     if (preparedkeys.Contains(item.Palette().CollectionKey))
                         continue;
                     else
+                    {
                         PreparePalette(man, mdeBuilder, item.Palette(), palPrintMgr);
+                        preparedkeys.Add(item.Palette().CollectionKey);
+                    }
                 }
             }
             //Bestehende Zielpaletten
@@ -225,6 +228,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
                         continue;
 
                     PreparePalette(man, mdeBuilder, quellPal, palPrintMgr);
+                    preparedkeys.Add(quellPal.CollectionKey);
                 }
             }
             //Alle Paletten
@@ -241,7 +245,10 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO
                     if (preparedkeys.Contains(pal.CollectionKey))
                         continue;
                     else
+                    {
                         PreparePalette(man, mdeBuilder, pal, palPrintMgr);
+                        preparedkeys.Add(pal.CollectionKey);
+                    }
                 }
             }
         }
