@@ -49,7 +49,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
         {
             // The first child unit with a matching compartment wins. A missing one, or a null
             // compartment, leads to the exception below.
-            return _zielPaletteStamm.ChildPaletten.FirstOrDefault(p => p.Packfach == packFach);
+            return string.IsNullOrEmpty(packFach) ? null : _zielPaletteStamm.ChildPaletten.FirstOrDefault(p => p.Packfach == packFach);
         }
 
         private readonly Dictionary<int, string> packFachs = new Dictionary<int, string>();
