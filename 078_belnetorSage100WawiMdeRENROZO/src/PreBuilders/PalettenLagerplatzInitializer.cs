@@ -63,10 +63,13 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
                     //wenn LagerplatzZuweisung Spezifikation ist, dann muss dieser komplett überschrieben werden, 
                     //ausnahme -> Wenn in mde hinterlegtem Belegtyp, im befehl (parameter=Lagerplatz) speziell angegeben ist, ersetze diese hingegen nicht.
                     if (pos.LagerPlatzID == 0 || mdeBuilder.MdeBelegart.Bestandswirkung == -1)
+                    {
+                        pos.LagerPlatzID = 0;
                         TryInitLagerPlatzIdFromVater(pos, refPal);
+                    }
 
                     //wenn keiner besseren LP Zuweisung vorhanden sind, wird einfach auf den ursprünglichen Lagerplatz zugewiesen
-                    if(pos.LagerPlatzID == 0 || mdeBuilder.MdeBelegart.Bestandswirkung == -1)  
+                    if(pos.LagerPlatzID == 0)  
                         pos.LagerPlatzID = lpKennung;
                 }
             }
@@ -94,7 +97,7 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
                 //palettenZuweisung finden
                 MdeBelegPositionReferenzPal refSubPal=vaterRef.SelectMany(b=>b.Paletten)
-                    .FirstOrDefault(b => b.GescanntMitVersandeinheit == refPal.GescanntMitVersandeinheit && b.GescanntMitBelegJahr == refPal.GescanntMitBelegJahr);
+                    .FirstOrDefault(b => b.MdeBelPosID != refPal.MdeBelPosID && b.GescanntMitVersandeinheit == refPal.GescanntMitVersandeinheit && b.GescanntMitBelegJahr == refPal.GescanntMitBelegJahr);
                 if(refSubPal == null)continue;
 
                 //Unterpalette-Position finden
