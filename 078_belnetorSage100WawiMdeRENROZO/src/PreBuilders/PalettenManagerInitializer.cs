@@ -59,12 +59,9 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
 
             //wurde Palettenbestandscheck gesetzt? (auf 'ignorieren' o. 'warnen' hat es keinen einfluss, da warnungen derzeit nicht implementiert)
             BehaviorConfig.PalettePruefBestand = (PalettenBestandCheck)mdeBelArt.PruefPalInBest.GetValueOrDefault();
-            // Together with the check that follows, every value ends up as
-            // IgnoriereUnterschreitung, including AbbruchWennKeinerDa and NichtPruefen.
-            if (BehaviorConfig.PalettePruefBestand != PalettenBestandCheck.AbbruchWennKeinerDa)
-                BehaviorConfig.PalettePruefBestand = PalettenBestandCheck.IgnoriereUnterschreitung;
-
-            if (BehaviorConfig.PalettePruefBestand != PalettenBestandCheck.NichtPruefen)
+            // Every value except AbbruchWennKeinerDa and NichtPruefen ends up as
+            // IgnoriereUnterschreitung.
+            if (BehaviorConfig.PalettePruefBestand != PalettenBestandCheck.AbbruchWennKeinerDa && BehaviorConfig.PalettePruefBestand != PalettenBestandCheck.NichtPruefen)
                 BehaviorConfig.PalettePruefBestand = PalettenBestandCheck.IgnoriereUnterschreitung;
 
             // Reset here and set from the command parameter in Process after the manager is built.
