@@ -210,6 +210,8 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
                                 sollPosRef.Parent.MengeVerarbeitet -= remMenge;
                             }
                         }
+
+                        remMenge = decimal.Zero;
                     }
 
                     reservierungenCache.AddChanged(vcRes);
