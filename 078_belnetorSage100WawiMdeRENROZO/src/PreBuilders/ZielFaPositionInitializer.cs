@@ -32,7 +32,8 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
                 if (posRef.ReferenzBelID == null || posRef.ReferenzBelID <= 0)
                     foreach (var palpos in posRef.Paletten.Where(p => p.PalettePosition() != null))
                     {
-                        posRef.ReferenzBelID = palpos.Palette().ProdAuftragNr.GetValueOrDefault();
+                        if (posRef.ReferenzBelID == null || posRef.ReferenzBelID <= 0)
+                            posRef.ReferenzBelID = palpos.Palette().ProdAuftragNr.GetValueOrDefault();
                         // Written this way, a null ReferenzBelPosID also counts as missing.
                         if (!(posRef.ReferenzBelPosID > 0))
                             posRef.ReferenzBelPosID = palpos.PalettePosition().ZielFaBelPosID.GetValueOrDefault();
