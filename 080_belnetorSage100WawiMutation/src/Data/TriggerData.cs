@@ -28,7 +28,7 @@ namespace belnetor.Sage100.Wawi.Mutation.Data
 
             // The outer IF EXISTS skips the command when the table has no matching trigger, so the
             // dynamic SQL never runs with a NULL list.
-            conn.Execute(sql, new { TableName = tabelleItem.Tabelle });
+            conn.Execute(sql, new { TableName = tabelleItem.Tabelle }, tran);
         }
 
         /// <summary>
@@ -47,7 +47,7 @@ namespace belnetor.Sage100.Wawi.Mutation.Data
             sql += @" EXEC (@Command)";
             sql += @" END";
 
-            conn.Execute(sql, new { TableName = tabelleItem.Tabelle });
+            conn.Execute(sql, new { TableName = tabelleItem.Tabelle }, tran);
         }
     }
 }
