@@ -187,7 +187,7 @@ namespace belnetor.Sage100.Wawi.Mutation
                                 triggerHeader += primaryKeyItem.IstVariableLaenge ? "(" + primaryKeyItem.DatentypLaenge + ")\n" : "\n";
 
                                 //built Fetch  Next without the ' just zhe columns names
-                                if (tableContainsMandant)
+                                if (tableContainsMandant || sqlInsertTriggerBody.Length > 0)
                                     if (primaryKeyInsertList.Length > 0)
                                         primaryKeyInsertList += ", ";
                                 primaryKeyInsertList += " " + primaryKeyItem.PKNameINSERT + ", " + primaryKeyItem.PKNameDELETE;
@@ -305,7 +305,7 @@ namespace belnetor.Sage100.Wawi.Mutation
                                 // ones and the listed unsupported types; the first result is only
                                 // used to reach this point.
                                 columnListEmptyQuery = " SELECT dbo.syscolumns.name AS Spalte FROM dbo.syscolumns INNER JOIN dbo.sysobjects ON dbo.syscolumns.id = dbo.sysobjects.id WHERE (dbo.sysobjects.name = @table) AND (dbo.syscolumns.xtype NOT IN (34, 35, 36, 98, 99, 189, 241 )) AND dbo.syscolumns.name not IN(SELECT abaMutTabellenSpalten.Spalte FROM abaMutTabellenSpalten WHERE Mandant = @MandantID AND abaMutTabellenSpalten.Tabelle = @table AND abaMutTabellenSpalten.IstZusatzKeyField = 0 and ISNULL(abaMutTabellenSpalten.IstAusschluss,0) = -1 ) ORDER BY dbo.syscolumns.name asc";
-                                columnListEmpty = man.MainDevice.QueryString(columnListEmptyQuery, new { table = table, FIELD_TYPE_NOT_USED = Constants.FIELD_TYPE_NOT_USED, MandantID = man.Id }, true);
+                                columnListEmpty = man.MainDevice.QueryString(columnListEmptyQuery, new { table = table, FIELD_TYPE_NOT_USED = Constants.FIELD_TYPE_NOT_USED, MandantID = tableContainsMandant ? man.Id : 0 }, true);
                             
                             }
                         
@@ -377,12 +377,12 @@ namespace belnetor.Sage100.Wawi.Mutation
                             if (columnListEmpty.ToList().Count > 0 || columnListEmpty.ToList() != null)
                             {
                                 columnListEmptyQuery = " SELECT dbo.syscolumns.name AS Spalte FROM dbo.syscolumns INNER JOIN dbo.sysobjects ON dbo.syscolumns.id = dbo.sysobjects.id WHERE (dbo.sysobjects.name = @table) AND (dbo.syscolumns.xtype NOT IN (34, 35, 36, 98, 99, 189, 241 )) AND dbo.syscolumns.name not IN(SELECT abaMutTabellenSpalten.Spalte FROM abaMutTabellenSpalten WHERE Mandant = @MandantID AND abaMutTabellenSpalten.Tabelle = @table AND abaMutTabellenSpalten.IstZusatzKeyField = 0 and ISNULL(abaMutTabellenSpalten.IstAusschluss,0) = -1 ) ORDER BY dbo.syscolumns.name asc";
-                                columnListEmpty = man.MainDevice.QueryString(columnListEmptyQuery, new { table = table, FIELD_TYPE_NOT_USED = Constants.FIELD_TYPE_NOT_USED, MandantID = man.Id }, true);
+                                columnListEmpty = man.MainDevice.QueryString(columnListEmptyQuery, new { table = table, FIELD_TYPE_NOT_USED = Constants.FIELD_TYPE_NOT_USED, MandantID = tableContainsMandant ? man.Id : 0 }, true);
 
                             }
 
                             string haveTableColumnsQuery = "SELECT dbo.syscolumns.name AS Spalte FROM dbo.syscolumns INNER JOIN dbo.sysobjects ON dbo.syscolumns.id = dbo.sysobjects.id WHERE (dbo.sysobjects.name = @table) AND (dbo.syscolumns.xtype NOT IN (34, 35, 36, 98, 99, 189, 241)) AND dbo.syscolumns.name IN(SELECT abaMutTabellenSpalten.Spalte FROM abaMutTabellenSpalten WHERE Mandant = @MandantID AND abaMutTabellenSpalten.Tabelle = @table AND abaMutTabellenSpalten.IstZusatzKeyField = 0 and ISNULL(abaMutTabellenSpalten.IstAusschluss,0) = 0 ) ORDER BY dbo.syscolumns.name asc";
-                            IEnumerable<string> haveColumns = man.MainDevice.QueryString(haveTableColumnsQuery, new { table = table, MandantID = man.Id }, true);
+                            IEnumerable<string> haveColumns = man.MainDevice.QueryString(haveTableColumnsQuery, new { table = table, MandantID = tableContainsMandant ? man.Id : 0 }, true);
 
                             sqlInsertDetails = string.Empty;
                             // Values are compared after conversion to text, and ISNULL treats NULL
