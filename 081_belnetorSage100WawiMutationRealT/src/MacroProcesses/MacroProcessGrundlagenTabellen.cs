@@ -67,6 +67,8 @@ namespace belnetor.Sage100.Wawi.Mutation.RealTimeData.MacroProcesses
             }
             catch (Exception ex)
             {
+                cancel = true;
+                cancelMessage = ex.Message;
                 return parameters;
             }
         }
