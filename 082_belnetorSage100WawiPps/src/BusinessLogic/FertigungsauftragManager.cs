@@ -67,7 +67,7 @@ namespace belnetor.Sage100.Wawi.Pps.BusinessLogic
 
 		/// <summary>
 		/// Every order in the list gets the same quantity and start date, and its scheduling is
-		/// undone before it is recalculated and booked again.
+		/// undone before it is recalculated and, with faSofortEinlasten, booked again.
 		/// </summary>
 		public void SplittenFa(Mandant man, decimal MengeTeilen, decimal MengeJeAuftrag, List<Beleg> faBelegeSource, bool faSofortEinlasten, DateTime sollStarttermin, decimal fertigungsmenge, bool mitUnterbaugruppen)
 		{
@@ -81,7 +81,7 @@ namespace belnetor.Sage100.Wawi.Pps.BusinessLogic
 					item.EinlastenUndo();
 					item.Recalc(mitUnterbaugruppen);
 					item.Terminieren();
-					if (!item.Einlasten(mitUnterbaugruppen))
+					if (faSofortEinlasten && !item.Einlasten(mitUnterbaugruppen))
 					{
 						throw new OfficeLineException(25020, item.Errors.GetDescriptionSummary());
 					}
