@@ -47,8 +47,8 @@ namespace belnetor.Sage100.Wawi.Pps.Data
 		}
 
 		/// <summary>
-		/// Returns the highest existing variant for the article and characteristic, or 1 when none
-		/// exists, since a missing maximum reads as 0.
+		/// Returns the next free variant for the article and characteristic, one above the highest
+		/// existing one, or 1 when none exists, since a missing maximum reads as 0.
 		/// </summary>
 		public static short GetNextFreeRessourcenVariante(Mandant mandant, string artikelnummer, int auspraegungID)
 		{
@@ -59,6 +59,7 @@ namespace belnetor.Sage100.Wawi.Pps.Data
 				Artikelnummer = artikelnummer,
 				AuspraegungID = auspraegungID
 			});
+			num = (short)(num + 1);
 			if (num == 0)
 			{
 				num = 1;
@@ -153,7 +154,8 @@ namespace belnetor.Sage100.Wawi.Pps.Data
 				{
 					Mandant = mandant.Id,
 					Artikelnummer = artikelnummer,
-					AuspraegungID = auspraegungID
+					AuspraegungID = auspraegungID,
+					Variante = variante
 				}, null);
 			}
 			catch (Exception exC)
