@@ -27,7 +27,7 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
                 cancelMessage = string.Empty;
 
                 int FaBelSrc = parameters.TryGetItem("FaBelegSource").Value.ToInt32();
-                int Menge = this.GetFertigungsmenge(FaBelSrc);
+                decimal Menge = this.GetFertigungsmenge(FaBelSrc);
 
                 parameters.SetParameter("Fertigungsmenge", Menge);
               
@@ -43,10 +43,10 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
         }
 
         /// <summary>
-        /// QueryFirstOrDefault&lt;int&gt; yields 0 when no row matches, so an unknown BelID gives
+        /// QueryFirstOrDefault&lt;decimal&gt; yields 0 when no row matches, so an unknown BelID gives
         /// quantity 0 rather than an error.
         /// </summary>
-        private int GetFertigungsmenge(int BelID)
+        private decimal GetFertigungsmenge(int BelID)
         {
             try
             {
@@ -57,7 +57,7 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
                     BelID = BelID
                 };
 
-                int res = GenericDeviceDapper.QueryFirstOrDefault<int>(
+                decimal res = GenericDeviceDapper.QueryFirstOrDefault<decimal>(
                      this.Mandant.MainDevice,
                     sql, p);
 
