@@ -42,6 +42,12 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
                 // cancel left as it was.
                 switch (sMethod)
                 {
+                    case "GetFertigungsauftraege":
+                        this.HandleGetFertigungsauftraege(parameters, ref cancel, ref cancelMessage);
+                        return parameters;
+                    case "PrepareGesamtfertigmeldung":
+                        this.HandlePrepareGesamtfertigmeldung(parameters, ref cancel, ref cancelMessage);
+                        return parameters;
                     case "ExecuteGesamtfertigmeldung":
                         this.HandleExecuteGesamtfertigmeldung(parameters, ref cancel, ref cancelMessage);
                         return parameters;
@@ -185,6 +191,7 @@ namespace belnetor.Sage100.Wawi.Pps.RealTimeData.Macros
                             cancelMessage = "Es stehen nicht genügend Versandeinheiten zur Verfügung.\n Wollen Sie die Buchung trotzdem durchführen?";
                             cancel = false;
                         }
+                        return parameters;
                     }
                 }
 
