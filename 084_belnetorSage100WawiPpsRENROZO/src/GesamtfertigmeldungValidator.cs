@@ -130,7 +130,7 @@ public class GesamtfertigmeldungValidator
         // Locations already set on the feedback are used as they are.
         if (returnValue != null && returnValue.Any()) return returnValue;
         // A feedback with no locations and no location handle gets an empty list and is skipped.
-        if (returnValue == null && rueckmeldung.LagerplatzHandle == 0) return new LagerPositionCollection();
+        if (rueckmeldung.LagerplatzHandle == 0) return new LagerPositionCollection();
 
         //Liste erstellen
         returnValue =
