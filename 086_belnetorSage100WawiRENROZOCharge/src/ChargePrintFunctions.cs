@@ -127,8 +127,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen
             // A blank printer falls back to the system default printer from a new PrintDocument.
             if (string.IsNullOrWhiteSpace(item.Drucker))
             {
-                PrintDocument pd = new PrintDocument();
-                item.Drucker = pd?.PrinterSettings.PrinterName;
+                using (PrintDocument pd = new PrintDocument())
+                    item.Drucker = pd?.PrinterSettings.PrinterName;
             }
 
             PrintEngine pe = new PrintEngine();
