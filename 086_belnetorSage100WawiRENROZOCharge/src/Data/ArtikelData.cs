@@ -32,6 +32,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Data
         /// </summary>
         public static IEnumerable<string> GetArtikelStueckliste(Mandant man, string artikelnummer, int auspraegungId, bool deep)
         {
+            return GetArtikelStueckliste(man, artikelnummer, auspraegungId, deep, new HashSet<string>());
+        }
+
+        private static IEnumerable<string> GetArtikelStueckliste(Mandant man, string artikelnummer, int auspraegungId, bool deep, HashSet<string> pfad)
+        {
             var sql = @"SELECT Element 
             FROM ELBELORArtikelStueckliste WITH (ReadUncommitted) 
             WHERE Mandant = @Mandant AND Stueckliste = @Stueckliste AND AuspraegungID = @AuspraegungID ORDER BY Sortierung";
@@ -42,14 +47,16 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Data
                 AuspraegungID = auspraegungId
             };
             var stueckliste = man.MainDevice.QueryString(sql, p).ToList();
+            pfad.Add(artikelnummer);
 
             // Enthält die Stückliste eine weitere Stückliste?
             for (int index = stueckliste.Count - 1; index >= 0; index--)
             {
-                // Nested lists are always read with AuspraegungID 0, and the deep flag is passed
-                // on but never checked, so recursion always happens; an article that contains
-                // itself, directly or indirectly, never stops.
-                var liste = GetArtikelStueckliste(man, stueckliste[index], 0, deep).ToList();
+                // Nested lists are always read with AuspraegungID 0; recursion happens only when
+                // deep is set, and an article already on the current path is not expanded again.
+                if (!deep || pfad.Contains(stueckliste[index]))
+                    continue;
+                var liste = GetArtikelStueckliste(man, stueckliste[index], 0, deep, pfad).ToList();
                 liste.ForEach(s => {
                     // Contains on a list makes this quadratic in the number of parts, which is
                     // fine only for small lists.
@@ -58,6 +65,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Data
                 });
             }
 
+            pfad.Remove(artikelnummer);
             return stueckliste;
         }
     }
