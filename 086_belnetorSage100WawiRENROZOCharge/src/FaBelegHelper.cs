@@ -242,15 +242,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen
             if (chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.Niemals)
                 return;
 
-            // StartAndRueck appears in both guards, so a feedback must equal Start and Freigabe at
-            // once to pass, which a single type value cannot.
-            if ((chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.Start ||
-                chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.StartAndRueck) &&
+            // StartAndRueck passes both guards; feedback types other than Start and Freigabe are
+            // rejected by the article rule check below.
+            if (chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.Start &&
                 rm.RueckmeldungTyp != (short)PpsRueckmeldungTyp.Start)
                 return;
 
-            if ((chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.Rueck ||
-                 chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.StartAndRueck) &&
+            if (chargennummerSaveToFaBeleg == ChargennummerSaveToFaBeleg.Rueck &&
                  rm.RueckmeldungTyp != (short)PpsRueckmeldungTyp.Freigabe)
                 return;
 
@@ -277,8 +275,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen
                 return;
 
             // The first entry with a non-blank batch is used; if every entry is blank,
-            // FirstOrDefault yields null and .Charge throws.
-            Data.PpsData.SaveChargeToFertigungsauftrag(Mandant, FaBeleg.BelID, chargen.FirstOrDefault(c => !string.IsNullOrWhiteSpace(c.Charge)).Charge);
+            // nothing is written.
+            ChargenEintrag chargenEintrag = chargen.FirstOrDefault(c => !string.IsNullOrWhiteSpace(c.Charge));
+
+            if (chargenEintrag == null)
+                return;
+
+            Data.PpsData.SaveChargeToFertigungsauftrag(Mandant, FaBeleg.BelID, chargenEintrag.Charge);
         }
 
         public bool ValidateArtikelChargenRegel(ArtikelItem artItem)
