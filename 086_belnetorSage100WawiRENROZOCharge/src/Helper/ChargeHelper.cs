@@ -341,8 +341,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Helper
                         if ((field2.Value == null && field.Value == null) || field2.IsIdentical(field))
                             continue;
 
-                        // A field whose value cannot be converted is skipped without error, and it
-                        // does not set fChanged.
+                        // A field whose value cannot be converted is taken over as it is, since the
+                        // raw values already differ, and it sets fChanged.
                         try
                         {
                             switch (field.Type)
@@ -393,7 +393,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.Helper
                             }
                         }
                         catch
-                        { }
+                        {
+                            field2.Value = field.Value;
+                            fChanged = true;
+                        }
                     }
                 }
             }
