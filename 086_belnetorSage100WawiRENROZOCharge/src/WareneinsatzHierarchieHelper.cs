@@ -50,10 +50,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen
                 WareneinsatzChargenHierarchieData.Delete(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), Mandant.Id, null, WareneinsatzStatus.Word, Timeout);
                 WareneinsatzChargenData.Rebuild(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), Mandant.Id, 0, true, Mandant.GetMitarbeiternummer(Mandant.Benutzer.Name), RebuildComplete);
 
-                // A null key asks for a rebuild over all batches. The boolean results are ignored
-                // here, so failures are only logged.
-                RebuildHierarchieIn(null);
-                RebuildHierarchieOut(null);
+                // A null key asks for a rebuild over all batches. A failed rebuild raises an
+                // exception so that the emptied hierarchy is not kept.
+                if (!RebuildHierarchieIn(null)) throw new InvalidOperationException("Wareneinsatz-Historie (In) konnte nicht komplett erstellt werden.");
+                if (!RebuildHierarchieOut(null)) throw new InvalidOperationException("Wareneinsatz-Historie (Out) konnte nicht komplett erstellt werden.");
             }
             else
             {
