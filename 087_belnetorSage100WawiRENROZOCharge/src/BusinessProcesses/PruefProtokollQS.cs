@@ -78,7 +78,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.BusinessProcesses
 
                 // Both queries return the same column names, so the loop below reads either result
                 // the same way.
-                IDataReader reader = GenericDeviceDapper.ExecuteReader(this.Mandant.MainDevice, recordsource, readerParameter);
+                using (IDataReader reader = GenericDeviceDapper.ExecuteReader(this.Mandant.MainDevice, recordsource, readerParameter))
 
                 while (reader.Read())
                 {
