@@ -251,8 +251,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers
                                         case UserDefinedFieldTypEnum.Integer:
                                         case UserDefinedFieldTypEnum.Long:
                                             // Integer and Long user fields both go through
-                                            // ToInt32, so a value outside the Int32 range throws
-                                            // and the field is skipped by the empty catch below.
+                                            // ToInt32, so a value outside the Int32 range throws.
                                             udf.Value = Conversion.ToInt32(dto[name]);
                                             break;
                                         case UserDefinedFieldTypEnum.Text:
@@ -263,7 +262,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers
                                             break;
                                     }
                                 }
-                                catch { }
+                                catch { throw; }
                             }
                         }
                     }
