@@ -261,7 +261,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
 										default: { ufc.Value = Conversion.ToString(dto[ufn]); break; }
 									}
 								}
-								catch { }
+								catch { throw; }
 							}
 						}
 					}
