@@ -643,6 +643,12 @@ public class ChargeMainDataContainer : DataContainer
         bo.SerienNrWareneinsatzIn?.ForEach(p => refSerienNrWareneinsatzIn.Add(ChargeSerienNrWareneinsatzInOutDataContainer.ToDataContainer(p)));
         dto.SetChild(refSerienNrWareneinsatzIn, "SerienNrWareneinsatzIn");
 
+        //------------SerienNrWareneinsatzOut------------
+        DataContainerSet<ChargeSerienNrWareneinsatzInOutDataContainer> refSerienNrWareneinsatzOut = dto.SerienNrWareneinsatzOut;
+        refSerienNrWareneinsatzOut.Clear();
+        bo.SerienNrWareneinsatzOut?.ForEach(p => refSerienNrWareneinsatzOut.Add(ChargeSerienNrWareneinsatzInOutDataContainer.ToDataContainer(p)));
+        dto.SetChild(refSerienNrWareneinsatzOut, "SerienNrWareneinsatzOut");
+
         // Verpackungsvorschriften VOrder
         DataContainerSet<ChargeVerpackungVOrderDataContainer> refVerpackVOrder = dto.VerpackVOrder;
         refVerpackVOrder.Clear();
