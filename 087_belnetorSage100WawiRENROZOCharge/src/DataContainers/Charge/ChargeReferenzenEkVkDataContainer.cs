@@ -139,7 +139,8 @@ public class ChargeReferenzenEkVkDataContainer : DataContainer
 
             if (decodedKeys != null)
             {
-                bo.BelPosId = ConversionHelper.ToInt32(decodedKeys[0]);
+                bo.BelId = ConversionHelper.ToInt32(decodedKeys[0]);
+                bo.BelPosId = ConversionHelper.ToInt32(decodedKeys[1]);
             }
 
             // If the container has no version stamp, the item's timestamp is left as it was.
