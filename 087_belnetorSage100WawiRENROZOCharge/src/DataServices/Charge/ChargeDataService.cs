@@ -210,6 +210,8 @@ public class ChargeDataService : DataServiceBase
             var responseMessages = response.Messages;
 
             BuildResultMessages(resultContainer, false, true, keyValue, ref responseStatus, ref responseMessages);
+            response.Status = responseStatus;
+            response.Messages = responseMessages;
 
             // And the errors returned by the manager
             if (errors.Any() || infoMessageList.Any())
