@@ -765,7 +765,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
         {
             List<string> list = new List<string>();
             // Child DTO Name ist [Datacontainer Rest DTO]
-            string dtoChildName = "Analysen";
+            string dtoChildName = "Lagerbewegungen";
             list.AddRange(CheckFieldsRepesentationChargeLagerbewegungen(item, dc, dtoChildName, representationMode));
 
             return HelperFunctions.CreateSeparetedString(list);
