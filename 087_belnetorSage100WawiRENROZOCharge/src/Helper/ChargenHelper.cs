@@ -81,7 +81,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
 							}
 							if (String.Equals(id, "ChargeWareneinsatzOut", StringComparison.CurrentCultureIgnoreCase))
 							{
-								gotofieldname = "WareneinsatzIn";
+								gotofieldname = "WareneinsatzOut";
 								gotocolumnname = "Artikelnummer";
 							}
 
