@@ -213,11 +213,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
 
                 var app = this.AppContext.CurrentUser;
                 // Messages from the state change are written into Errors. The GetCharge call that
-                // follows passes clearErrors true and wipes them, so only load errors remain on
-                // success.
+                // follows passes clearErrors false and keeps them, together with any load errors.
                 ChargenFreigabeManager.ChargeUnbeprobt(this.Mandant, artikelnummer, auspraegungen, charge, mitPaletten, nurPalettenInBestand, rekursiv, true, benutzer, Errors);
 
-                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, true);
+                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, false);
                 return cmplt;
             }
             catch (Exception ex)
@@ -260,11 +259,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
                     throw new OfficeLineException("Keine Charge ausgewählt.");
 
                 var app = this.AppContext.CurrentUser;
-                // The same applies here: messages added to Errors by the release are cleared by
+                // The same applies here: messages added to Errors by the release are kept by
                 // the reload on the next line.
                 ChargenFreigabeManager.ChargeFreigeben(this.Mandant, artikelnummer, auspraegungen, charge, mitPaletten, nurPalettenInBestand, rekursiv, true, benutzer, Errors);
 
-                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, true);
+                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, false);
                 return cmplt;
             }
             catch (Exception ex)
@@ -305,11 +304,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
                 if (sperrgrund < 0)
                     throw new OfficeLineException("Kein Sperrgrund ausgewählt.");
 
-                // The same applies here: messages added to Errors by the lock are cleared by the
+                // The same applies here: messages added to Errors by the lock are kept by the
                 // reload on the next line.
                 ChargenFreigabeManager.ChargeSperren(this.Mandant, artikelnummer, auspraegungen, charge, sperrgrund, sperrgrundBezeichnung, massnahme, kommentar, mitPaletten, nurPalettenInBestand, rekursiv, true, benutzer, Errors);
 
-                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, true);
+                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, false);
                 return cmplt;
             }
             catch (Exception ex)
@@ -412,6 +411,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
                 ChargeHelper.ReadChargeSperrgruende(this.Mandant, chargeMain);
                 ChargeHelper.ReadChargeSonderfreigaben(this.Mandant, chargeMain);
 
+                focusUuid = uuid;
                 return chargeMain;
             }
             catch (Exception ex)
@@ -454,10 +454,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Helper
                     throw new OfficeLineException("Keine Sonderfreigabe ausgewählt.");
 
                 // The same applies here: messages added to Errors by the special release are
-                // cleared by the reload on the next line.
+                // kept by the reload on the next line.
                 ChargenFreigabeManager.ChargeSonderfreigabe(this.Mandant, artikelnummer, auspraegungen, charge, sonderfreigabe, sonderfreigabeBezeichnung, mitPaletten, nurPalettenInBestand, rekursiv, true, benutzer, Errors);
 
-                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, true);
+                var cmplt = this.GetCharge(artikelnummer, auspraegungen, charge, false);
                 return cmplt;
             }
             catch (Exception ex)
