@@ -90,6 +90,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Auswertungen
             catch (Exception ex)
             {
                 Integration.Logging.TraceLog.LogError($"Fehler beim Lesen der Präferenzen für das Selektions-Element '{formName}'. {ex.Message}");
+                throw;
             }
         }
 
@@ -114,6 +115,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Auswertungen
             catch (Exception ex)
             {
                 Integration.Logging.TraceLog.LogError($"Fehler beim Schreiben der Präferenzen für das Selektions-Element '{formName}'. {ex.Message}");
+                throw;
             }
         }
 
