@@ -93,7 +93,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.LiefBewertun
 
 				// Falls back to "MAX" when no rating mode is passed or it is blank; the value goes
 				// to the manager unchanged.
-				string calcMode = parameters.TryGetItem("Bewertung").Value?.FormatUnQuoted();
+				string calcMode = parameters.TryGetItem("Bewertung")?.Value?.FormatUnQuoted();
 				if(string.IsNullOrWhiteSpace(calcMode))
 					calcMode = "MAX";
 				LiefBewertungManager liefBewertungManager = new LiefBewertungManager(Mandant, calcMode);
