@@ -116,9 +116,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data
 			var items = man.MainDevice.Query<ArtikelAnalysenMerkmaleKtoItemAbf>(sql, new { Mandant = man.Id, belPosId, stId }, buffered: true);
 			foreach (var item in items)
 			{
-				// The items are marked as Stammdaten although they come from the EK/VK tables; a
+				// The items are marked with the range of the EK/VK table they come from; a
 				// later Save or Delete uses this value to choose the table.
-				item.AbfBereich = ChargenAnalysenEnum.AnalysenMerkmaleAbfBereich.AnaMerkmAbfBereichStamm;
+				item.AbfBereich = abfBereich;
 
 				var mm = AnalysenMerkmaleData.Get(man, item.MerkmalID);
 				if (mm != null)
