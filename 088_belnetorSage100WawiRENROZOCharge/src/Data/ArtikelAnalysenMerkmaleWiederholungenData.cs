@@ -110,8 +110,7 @@ public static class ArtikelAnalysenMerkmaleWiederholungenData
         Mandant man, ArtikelAnalysenMerkmaleItem merkmaleItem,
         IList<ArtikelAnalysenMerkmaleWiederholungItem> items)
     {
-        // Blank types are ignored here; such items still reach Save below, which then throws after
-        // the deletes have already run.
+        // Blank types are ignored here and are not passed to Save below.
         var itemList = items.Where(p => !string.IsNullOrWhiteSpace(p.WiederholungsTyp)).Select(p => p.WiederholungsTyp).Distinct().ToList();
 
         var wdhListDb = Get(
@@ -129,7 +128,7 @@ public static class ArtikelAnalysenMerkmaleWiederholungenData
 
         // Every item is saved, including duplicates; the save key makes later ones land on the
         // same row.
-        items.ToList().ForEach(item => Save(man, item));
+        items.Where(p => !string.IsNullOrWhiteSpace(p.WiederholungsTyp)).ToList().ForEach(item => Save(man, item));
 
     }
 
