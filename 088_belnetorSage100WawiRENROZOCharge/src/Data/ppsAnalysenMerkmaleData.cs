@@ -292,15 +292,26 @@ INNER JOIN dalnoViaAnalysen ca with (readuncommitted)
   ON ca.Mandant = pam.Mandant AND ca.MerkmalID = pam.MerkmalID
 WHERE pam.Mandant = @Mandant AND pam.BelID = @BelID AND pam.BelPosID = @BelPosID AND ca.Charge in @Charge";
             var sql = sqlChargenOk;
-            // In tolerance-only mode the query finds lots with a passing value and only those are
-            // kept. Otherwise it finds lots with any non-passing value and those are removed, so
+            // In tolerance-only mode the query finds lots with a passing value and no non-passing
+            // value, and only those are kept. Otherwise it finds lots with any non-passing value and those are removed, so
             // lots with no results at all remain.
             if (inToleranzOnly)
             {
                 sql += @" AND [dbo].[dalnoViaAnalysenWertInToleranz](ca.IstwertOperator, am.[Type], pam.[ToleranzAbsolutMinNum], pam.[ToleranzAbsolutMaxNum], ca.[IstwertNum], ca.[SollWertNum]
                     , pam.[ToleranzAbsolutMinText], pam.[ToleranzAbsolutMaxText], ca.[IstwertText], ca.[SollWertText]
                     , pam.[ToleranzAbsolutMinDate], pam.[ToleranzAbsolutMaxDate], ca.[IstwertDate], ca.[SollWertDate])
- = -1";
+ = -1
+ AND NOT EXISTS(
+    SELECT 1 FROM abaPpsFaBelegePositionenAnalysenMerkmale pam3 with(readuncommitted)
+    INNER JOIN abaAnalysenMerkmale am3 with(readuncommitted)
+      ON am3.Mandant = pam3.Mandant AND am3.MerkmalID = pam3.MerkmalID
+    INNER JOIN dalnoViaAnalysen ca3 with (readuncommitted)
+      ON ca3.Mandant = pam3.Mandant AND ca3.MerkmalID = pam3.MerkmalID
+    WHERE pam3.Mandant = pam.Mandant AND pam3.BelID = pam.BelID AND pam3.BelPosID = pam.BelPosID AND ca3.Charge = ca.Charge
+    AND [dbo].[dalnoViaAnalysenWertInToleranz](ca3.IstwertOperator, am3.[Type], pam3.[ToleranzAbsolutMinNum], pam3.[ToleranzAbsolutMaxNum], ca3.[IstwertNum], ca3.[SollWertNum]
+                    , pam3.[ToleranzAbsolutMinText], pam3.[ToleranzAbsolutMaxText], ca3.[IstwertText], ca3.[SollWertText]
+                    , pam3.[ToleranzAbsolutMinDate], pam3.[ToleranzAbsolutMaxDate], ca3.[IstwertDate], ca3.[SollWertDate])
+ != -1)";
             }
             else
             {
