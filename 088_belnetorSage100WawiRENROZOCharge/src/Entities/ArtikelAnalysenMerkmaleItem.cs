@@ -286,9 +286,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities
         {
             int result = base.GetHashCode();
 
-            // Combines the base hash, the ratings list and the form mode, multiplying by 397
+            // Combines the base hash, the number of ratings and the form mode, multiplying by 397
             // before each XOR.
-            result = result * 397 ^ (Bewertungen != null ? Bewertungen.GetHashCode() : 0);
+            result = result * 397 ^ (Bewertungen != null ? Bewertungen.Count : 0);
             result = result * 397 ^ (int)FormMode;
 
             return result;
