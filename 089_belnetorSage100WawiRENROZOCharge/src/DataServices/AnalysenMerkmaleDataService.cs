@@ -278,6 +278,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
                 // adjust the response's success status and messages from the result and
                 // resultMessage.
                 this.BuildResultMessages(result, false, true, resultMessage, ref status, ref messages);
+                response.Status = status;
+                response.Messages = messages;
 
                 return response;
             }
