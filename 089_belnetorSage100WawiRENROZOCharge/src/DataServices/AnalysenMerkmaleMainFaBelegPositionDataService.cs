@@ -211,9 +211,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
                 DataActionResultStatus status = response.Status;
                 DataActionResultMessages messages = response.Messages;
 
-                // status and messages are local copies passed by ref; the response keeps the
-                // objects it already had.
+                // status and messages are local copies passed by ref and are written back to the
+                // response afterwards.
                 BuildResultMessages(result, false, true, huid, ref status, ref messages);
+                response.Status = status;
+                response.Messages = messages;
 
                 return response;
             }
