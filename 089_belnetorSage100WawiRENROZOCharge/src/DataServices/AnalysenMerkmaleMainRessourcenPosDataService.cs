@@ -195,6 +195,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
                 // status and messages are passed as copies of the result's values; this is a
                 // separate step from creating the success response.
                 BuildResultMessages(resultData, false, true, errorMessage, ref status, ref messages);
+                result.Status = status;
+                result.Messages = messages;
 
                 return result;
             }
