@@ -204,6 +204,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
                 var status = result.Status;
                 var messages = result.Messages;
                 BuildResultMessages(resultData, false, true, errorMessage, ref status, ref messages);
+                result.Status = status;
+                result.Messages = messages;
 
                 return result;
             }
