@@ -209,9 +209,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices
                 DataActionResultStatus status = response.Status;
                 DataActionResultMessages messages = response.Messages;
 
-                // status and messages are local copies handed in by ref; the response keeps the
-                // objects it had, and nothing here copies new values back into it.
+                // status and messages are local copies handed in by ref; their new values are
+                // copied back into the response afterwards.
                 BuildResultMessages(result, false, true, huid, ref status, ref messages);
+                response.Status = status;
+                response.Messages = messages;
 
                 return response;
             }
