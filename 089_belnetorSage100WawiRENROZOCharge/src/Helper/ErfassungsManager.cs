@@ -339,7 +339,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
                     listDbState.ForEach((mDb) =>
 					{
 						// Gelöschte
-						if (currentMerkmale.All((m) => m.AnalysenId != 0 && m.AnalysenId != mDb.AnalysenId))
+						if (currentMerkmale.All((m) => m.AnalysenId != mDb.AnalysenId))
 							deletedMerkmalIds.Add(mDb.AnalysenId);
 
                     });
@@ -354,7 +354,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 						});
                     });
 					// Neue Artikel anhängen
-					changedMerkmale.AddRange(currentMerkmale.SkipWhile((m) => listDbState.Any((mDb) => mDb.AnalysenId == m.AnalysenId)));
+					changedMerkmale.AddRange(currentMerkmale.Where((m) => !listDbState.Any((mDb) => mDb.AnalysenId == m.AnalysenId)));
                 }
 
 				// IDs löschen
@@ -375,6 +375,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 					// time as its status stamp.
 					item.StatusBearbeiter = AppContext.CurrentUser;
 					item.StatusDatum = DateTime.Now;
+					// FillValues(false) recomputes the derived values on the entity before the
+					// rating is determined.
+					item.FillValues(false);
 					belnetor.RENROZO.Chargen.ChargeAnalyseItem item1;
 					if (item.AnalysenId == 0)
 					{
@@ -408,9 +411,6 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 						item1.MerkmalGruppe = item.AnalysenMerkmal?.MerkmalGruppe;
 						if (string.IsNullOrWhiteSpace(item1.AnalysenReferenz)) item1.AnalysenReferenz = "EMPTY";
 					}
-					// FillValues(false) recomputes the derived values on the entity before the
-					// rating is determined.
-					item.FillValues(false);
 					// The rating is computed from the target and actual values after FillValues
 					// has refreshed the entity, so FillValues must run first.
 					item1.Bewertung = ChargeAnalyseData.GetAnalysemerkmalBewertung(Mandant.MainDevice.RealConnection(), Mandant.MainDevice.RealTransaction(), Mandant.Id, item1, item.Sollwert, item.Istwert);
@@ -1721,8 +1721,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 						p.Bag.ShortValues["IsDeleted"] = -1;
 						// The matching rating on the characteristic is marked as well, matched by
 						// ID, so the mark survives when the Selected list is copied back.
-						selectedMerkmal.Bewertungen.FirstOrDefault(b => b.ID == p.ID).Bag.ShortValues["IsSelected"] = -1;
-						selectedMerkmal.Bewertungen.FirstOrDefault(b => b.ID == p.ID).Bag.ShortValues["IsDeleted"] = -1;
+						var bewertung = selectedMerkmal.Bewertungen.FirstOrDefault(b => b.ID == p.ID);
+						if (bewertung != null)
+						{
+							bewertung.Bag.ShortValues["IsSelected"] = -1;
+							bewertung.Bag.ShortValues["IsDeleted"] = -1;
+						}
                     });
 				}
 
