@@ -41,8 +41,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.ArtikelAnalys
 
 					foreach (var item in artikelNrMatchCodes)
 					{
-						var artikelNummer = item.Split(new[] { "::" }, StringSplitOptions.RemoveEmptyEntries)[0];
-						var artikelMatchCode = item.Split(new[] { "::" }, StringSplitOptions.RemoveEmptyEntries)[1];
+						var teile = item.Split(new[] { "::" }, StringSplitOptions.RemoveEmptyEntries);
+						if (teile.Length == 0)
+							continue;
+						var artikelNummer = teile[0];
+						var artikelMatchCode = teile.Length > 1 ? teile[1] : string.Empty;
 
 						AnalysenArtikelHelper.ArtikelAnalyseMerkmale(mandant, artikelNummer, merkmalIdParam, artikelMatchCode, mitBelegdruckParam, mitMdeParam);
 					}
