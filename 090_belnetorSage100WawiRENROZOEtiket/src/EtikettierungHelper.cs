@@ -36,7 +36,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
                 long.TryParse(s.Split(':')[0], out long seriennummer);
                 short.TryParse(s.Split(':')[1], out short food);
 
-                var vorratsPalette = palettenManager.GetPaletteStamm(seriennummer, food) ?? throw new OfficeLineException(string.Format("Versandeinheit {0}:{1} nicht gefunden.", s, food));
+                var vorratsPalette = palettenManager.GetPaletteStamm(seriennummer, food) ?? throw new OfficeLineException(string.Format("Versandeinheit {0}:{1} nicht gefunden.", seriennummer, food));
 
                 versandeinheiten.Add(vorratsPalette);
             }
