@@ -144,6 +144,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
         /// </summary>
         public void CreateVersandeinheit()
         {
+            this._paletten.Clear();
             this.CreateVersandeinheitPrepare();
             this.CreateVersandeinheitExecute();
             this.CreateVersandeinheitExecuteBuchung();
