@@ -118,6 +118,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung.Host
             catch (Exception ex)
             {
                 logger.Error(ex.Message);
+                throw;
             }
         }
 
@@ -154,6 +155,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung.Host
             if (serialPortManager.WaitCommand != SendSuffixOptions.None)
                 SendCommandWait(serialPortManager, _data);
 
+            var cleared = false;
             foreach (var splitData in _data.Split(separator))
             {
                 if (string.IsNullOrWhiteSpace(splitData)) continue;
@@ -162,11 +164,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung.Host
                 if (splitData.ToUpper() == CommTrennzeichen_Z.ToUpper() || splitData.ToUpper() == CommTrennzeichen_ZZ) continue;
                 if (serialPortManager.Commands.ContainsKey(splitData.ToUpper())) continue;
 
-                // A new code clears every stored code before it is added, so Commands holds at
-                // most the codes of the latest input. A code already present is skipped, so a
-                // repeated scan neither restarts nor reprints it.
-                if (serialPortManager.Commands.Any())
+                // The first new code of an input clears every stored code before it is added, so
+                // Commands holds at most the codes of the latest input. A code already present is
+                // skipped, so a repeated scan neither restarts nor reprints it.
+                if (!cleared && serialPortManager.Commands.Any())
                     serialPortManager.Commands.Clear();
+                cleared = true;
 
                 serialPortManager.Commands.Add(splitData.ToUpper(), false);
             }
