@@ -28,7 +28,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Jobs
 	{
 		public Mandant Mandant { get; }
 		public PalettenManager PalettenManager { get; }
-		PaletteItem Palette { get; }
+		public PaletteItem Palette { get; }
 
 		public PaletteCreatedEventArgs(Mandant man, PalettenManager palManager, PaletteItem palette)
 		{
@@ -191,6 +191,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Jobs
                 // the row.
                 if (auspraegung == null)
                     auspraegung = artikel.Varianten.FirstOrDefault(e => e.AuspraegungID == appItem.AuspraegungID);
+                if (auspraegung == null) { throw new ArgumentException($"Ausprägung {appItem.AuspraegungID} zu Artikel {appItem.Artikelnummer} nicht gefunden"); }
 
                 PalettenEtikettenConfig cfg = artikel.ToPalettenConfig(auspraegung);
 
