@@ -33,6 +33,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Jobs
 		{
 			using (Semaphore semaphore = Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten, SemaphoreLockMode.Exclusive))
 			{
+				if (semaphore.Failed)
+				{
+					return;
+				}
 				Process();
 				semaphore.Dispose();
 			}
