@@ -21,7 +21,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
         {
             PalEtikettSofortScannenBuchen mod = (PalEtikettSofortScannenBuchen)ConversionHelper.ToInt32(man.PropertyManager.GetValue(250203929));
 
-            if (mod == PalEtikettSofortScannenBuchen.SofortBuchen_AP_ELBELORPpsArbeitsplaetze)
+            if (mod == PalEtikettSofortScannenBuchen.SofortBuchen_AP_ELBELORPpsArbeitsplaetze || mod == PalEtikettSofortScannenBuchen.SofortBuchen_AP_abaPalettenArbeitsplaetze)
             {
                 string variante = belnetor.RENROZO.ProduktionFunctions.GetVarianteProduktion(man.MainDevice.RealConnection(), man.MainDevice.RealTransaction(), man.Id);
                 var spalte = USERPROP_AP_PAL_SCANNEN;
