@@ -13,20 +13,27 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
     public static class BehaviorConfigData
     {
         /// <summary>
-        /// Shared process-wide cache of configs keyed by prefix and code, e.g. "VK:VLS". It has no
-        /// lock and is never cleared, so an entry stays fixed until restart.
+        /// Shared process-wide cache of configs keyed by prefix and code, e.g. "VK:VLS". Access is
+        /// guarded by a lock and it is never cleared, so an entry stays fixed until restart.
         /// </summary>
         static readonly Dictionary<string, BehaviorConfig> _cache = new Dictionary<string, BehaviorConfig>();
+        static readonly object _cacheLock = new object();
 
         static BehaviorConfig GetFromCache(string key)
         {
-            return _cache.ContainsKey(key) ? _cache[key] : null;
+            lock (_cacheLock)
+            {
+                return _cache.ContainsKey(key) ? _cache[key] : null;
+            }
         }
 
         static void Add2CacheIfNotExists(string key, BehaviorConfig config)
         {
-            if (!_cache.ContainsKey(key))
-                _cache.Add(key, config);
+            lock (_cacheLock)
+            {
+                if (!_cache.ContainsKey(key))
+                    _cache.Add(key, config);
+            }
         }
 
         /// <summary>
