@@ -48,9 +48,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Data
 
       sql += @" FROM abaPaletten WITH (ReadUncommitted)";
       // The FULL OUTER JOIN keeps applicator rows that have no pallet row. The join matches on
-      // Versandeinheit only, so applicator rows of any year or client attach to a matching pallet.
+      // Versandeinheit and year (NULL or 0 matches any year), the same year rule as the delete.
       sql += @" FULL OUTER JOIN abaPalEtiApplikatorPaletten WITH (ReadUncommitted)";
       sql += @"  ON abaPalEtiApplikatorPaletten.Versandeinheit = abaPaletten.Versandeinheit";
+      sql += @"  AND (abaPalEtiApplikatorPaletten.Belegjahr = abaPaletten.Belegjahr OR ISNULL(abaPalEtiApplikatorPaletten.Belegjahr, 0) = 0)";
 
       sql += @" WHERE (abaPaletten.Mandant = @Mandant AND abaPaletten.Versandeinheit = @Versandeinheit AND abaPaletten.Belegjahr = @Belegjahr)";
       // The second branch returns applicator-only rows whose year matches or is NULL or 0.
