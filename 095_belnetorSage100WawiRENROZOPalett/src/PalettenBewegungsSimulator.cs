@@ -33,6 +33,27 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
         }
 
         /// <summary>
+        /// Returns the position of the bin copy on the movement's source bin where the pallet was
+        /// moved before, else the passed position of the original pallet
+        /// </summary>
+        private PalettePosItem GetQuellPalettePos(PalettePosItem palPos, int? quellLagerplatz)
+        {
+            if (quellLagerplatz.HasValue && _palettenLagerPlaetzeBestand.TryGetValue(quellLagerplatz.Value, out var palColl) && palColl.Contains(palPos.ParentPalette.CollectionKey))
+                return palColl[palPos.ParentPalette.CollectionKey].Positionen.FirstOrDefault(p => p.StID == palPos.StID) ?? palPos;
+            return palPos;
+        }
+
+        /// <summary>
+        /// A pallet or bin copy with nothing left is out of stock
+        /// </summary>
+        private static void SubstractMenge(PalettePosItem palPos, MengePositionItem menge, bool allowNegative)
+        {
+            palPos.SubstractMenge(menge, allowNegative);
+            if (palPos.ParentPalette.Positionen.All(p => (p.MengeBasis ?? 0) <= 0))
+                palPos.ParentPalette.IstInBestand = false;
+        }
+
+        /// <summary>
         /// find corresponding PaletteItem in Paletten and return corresponding PalettePosItem
         /// </summary>
         private PalettePosItem GetPalettePos(PaletteBewegung bew)
@@ -76,13 +97,14 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                 }
 
                 if (bew.LagerWirkung == PalLagerwirkung.Abgang)
-                    palPos.SubstractMenge(menge, true);
+                    SubstractMenge(GetQuellPalettePos(palPos, bew.QuellLagerplatz), menge, true);
 
                 if (bew.LagerWirkung == PalLagerwirkung.Umbuchung)
                 {
                     PaletteItemCollection palColl = null;
                     PaletteItem currentPalet = null;
                     PalettePosItem palpos = null;
+                    var quellPos = GetQuellPalettePos(palPos, bew.QuellLagerplatz);
                     // A missing target bin is grouped under key 0, so all such transfers share one
                     // collection.
                     if (!_palettenLagerPlaetzeBestand.ContainsKey(bew.ZielLagerplatz ?? 0))
@@ -108,8 +130,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                     // by StID finds the position the quantity came from.
                     palpos = currentPalet.Positionen.FirstOrDefault(p => p.StID == palPos.StID);
                     palpos.AddMenge(menge);
+                    currentPalet.IstInBestand = true;
                     // substract from sorce
-                    palPos.SubstractMenge(menge, false);
+                    SubstractMenge(quellPos, menge, false);
                 }
             }
             foreach (PaletteItem pal in paletten)
