@@ -487,8 +487,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 		}
 
 		/// <summary>
-		/// Same replace rule per line. Passing null for the part deletes the line's own rows and
-		/// the rows of its BOM parts under the same BelPosID.
+		/// Same replace rule per line. Passing 0 for the part deletes only the line's own rows, so
+		/// the rows of its BOM parts under the same BelPosID stay.
 		/// </summary>
 		private static void PreparePalettenUpsert(Mandant man, BelegPositionCollection positionen, bool vk,
 			PalettenParametersContainer container,
@@ -502,7 +502,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 				if (!paletten.IsIdentical(palettenLoaded))
 				{
 					if (palettenLoaded.Any())
-						deleteCommandDefinitions.Add(GetDeleteBelegPalettenCommandDef(man, pos.Parent.Handle, pos.Handle, null, vk));
+						deleteCommandDefinitions.Add(GetDeleteBelegPalettenCommandDef(man, pos.Parent.Handle, pos.Handle, 0, vk));
 
 					if (paletten.Any())
 						container.AddContainer(GetPalettenParametersContainer(paletten, pos.Parent.Handle, pos.Handle, 0, vk));
@@ -624,8 +624,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 
 				// Deletes must run before inserts. A replaced level is deleted and then written
 				// again, so reversing the order would remove the new rows.
-				deleteCommandDefinitions.ForEach(b => man.MainDevice.RealConnection().Execute(b));
-				insertCommandDefinitions.ForEach(b => man.MainDevice.RealConnection().Execute(b));
+				deleteCommandDefinitions.ForEach(b => man.MainDevice.RealConnection().Execute(new CommandDefinition(b.CommandText, b.Parameters, man.MainDevice.RealTransaction(), b.CommandTimeout, b.CommandType, b.Flags)));
+				insertCommandDefinitions.ForEach(b => man.MainDevice.RealConnection().Execute(new CommandDefinition(b.CommandText, b.Parameters, man.MainDevice.RealTransaction(), b.CommandTimeout, b.CommandType, b.Flags)));
 
 				if (dbTransaction)
 					man.MainDevice.GenericConnection.CommitTransaction();
