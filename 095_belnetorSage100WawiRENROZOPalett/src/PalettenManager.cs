@@ -396,13 +396,15 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 				_fullPalettenInProcess.Add(palStamm.CollectionKey);
 
 			// The IU config inherits release mode and warning handling from the current config but
-			// always splits. Push and Pop must stay paired. An exception inside the loop skips the
-			// Pop.
+			// always splits. Push and Pop must stay paired. The Pop also runs when the loop
+			// throws.
 			var behaviorConfig = BehaviorConfigData.GetLager(_man, PalettenCorrekturUmbuchungBewegungsart);
 			behaviorConfig.FreigabeStatusZulaessigModus = BehaviorConfig.FreigabeStatusZulaessigModus;
 			behaviorConfig.WithSplit = true;
 			behaviorConfig.IgnoreWarnungen = BehaviorConfig.IgnoreWarnungen;
 			PushBehaviorConfig(behaviorConfig);
+			try
+			{
 
 			int? oldLagerplatz = palStamm.LagerplatzID;
 			foreach (var palPos in palStamm.Positionen.ToFlatList())
@@ -436,7 +438,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
 				_korrekturLagerBuchungen.Add(lagerBuchung);
 			}
 
-			PopBehaviorConfig();
+			}
+			finally
+			{
+				PopBehaviorConfig();
+			}
 
 			if (palStamm.ChildPaletten.Any())
 				AddVaterPaletteInProcess(palStamm);
