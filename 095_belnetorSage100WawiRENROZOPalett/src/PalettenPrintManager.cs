@@ -243,10 +243,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                     palConfigs = InitDruckConfigs(man, pal, false, palItem.Kunde);
 
                 var cfgs = SplitDruckConfigs(palConfigs);
-                // A pallet without configuration ends the whole method, so later pallets are not
-                // added and expiry dates are not set.
+                // A pallet without configuration is skipped, and the remaining pallets are still
+                // processed.
                 if (cfgs == null)
-                    return;
+                    continue;
 
                 // Language is refreshed before the pallet is cloned in AddPalette, so every copy
                 // carries the translated texts.
