@@ -48,9 +48,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
 
         /// <summary>
         /// Clamps res.MengeBasis to what the cached pallet still holds and sets it to 0 when the
-        /// pallet or charge is unusable. It then subtracts the reservation from the cached
-        /// position. Example: position 10, reservation 4 gives a returned reference of 4 and leaves
-        /// 6 for the next reservation.
+        /// pallet or charge is unusable. The caller subtracts the assigned part from the cached
+        /// position. Example: position 10, reservation 4 gives a returned reference of 4; assigning
+        /// all 4 leaves 6 for the next reservation.
         /// </summary>
         private PalPosReferenceItem SyncWithPalettePosition(Reservierung res, PalettenManager palMgr, bool ignoreLagerplatzId, int[] platzIds = null)
         {
@@ -119,8 +119,6 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
 
             res.PlatzID = palPos.ParentPalette.LagerplatzID;
 
-            palPos.SubstractMenge(res.ToMengePositionItem(), false);
-
             var clonePalPos = palPos.Clone(false);
             clonePalPos.SetMenge(res.ToMengePositionItem());
 
@@ -160,7 +158,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
 
                 // An empty demand charge accepts reservations of any charge.
                 if (!string.IsNullOrWhiteSpace(menge.Charge))
-                    passend = passend.Where(r => r.Charge.ToLower() == menge.Charge.ToLower());
+                    passend = passend.Where(r => r.Charge?.ToLower() == menge.Charge.ToLower());
 
                 foreach (var item in passend)
                 {
@@ -187,6 +185,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
                         result.MengeBasis = item.MengeBasis.GetValueOrDefault();
                         item.MengeBasis = 0;
                     }
+
+                    GetPalettePosition(palManager, item.Versandeinheit.GetValueOrDefault(), item.Belegjahr.GetValueOrDefault(), item.StId.GetValueOrDefault())
+                        .SubstractMenge(result.ToMengePositionItem(), false);
 
                     returnList.Add(result);
 
