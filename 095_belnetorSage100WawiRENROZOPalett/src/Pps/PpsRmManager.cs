@@ -179,7 +179,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
             PalettePosItem palPos = this._palettenManager.GetPalettePos(palPosRef.Versandeinheit, palPosRef.Belegjahr, palPosRef.StID);
             // Quantity already reserved for this feedback is subtracted first, so the same stock
             // is not booked twice.
-            this.SyncWithReservation(palPos, rm.AuspraegungsHandle);
+            this.SyncWithReservation(palPos, rm.BelegHandle);
             if (palPos.MengeBasis <= 0M)
               continue;
             MengePositionItem mengePositionItem;
