@@ -69,7 +69,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                     ? TrackingEventType.VkKomiAbg
                     : TrackingEventType.Beleg;
                 EventHauptId = Beleg.Handle;
-                EventDetailiertId = 0;
+                if (BelegPos == null)
+                    EventDetailiertId = 0;
                 EventTypDetaliert = Beleg.Kennzeichen;
             }
         }
