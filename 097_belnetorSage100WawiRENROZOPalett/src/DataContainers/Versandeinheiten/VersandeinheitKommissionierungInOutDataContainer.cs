@@ -148,8 +148,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
                 // FillBoIntern loses that value on the way back.
                 dto.Fill(KeyField1, bo.RecordId);
 				dto.Fill("IstKommissionierungIn", bo.IstKommissionierungIn);
-				// Datum is written but FillBoIntern never reads it back, so a round trip leaves
-				// the item's Datum as it was.
+				// Datum is written here and read back in FillBoIntern.
 				dto.Fill("Datum", bo.Datum);
 				dto.Fill("Versandeinheit", bo.Versandeinheit);
 				dto.Fill("Belegjahr", bo.Belegjahr);
@@ -202,6 +201,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
                 // The field value wins over the decoded key, since it is assigned after it.
                 bo.RecordId = dto[KeyField1].ToInt32();
 				bo.IstKommissionierungIn = dto["IstKommissionierungIn"].ToBoolean();
+				bo.Datum = dto["Datum"].ToDateTime();
 				bo.Versandeinheit = dto["Versandeinheit"].ToInt64();
 				// Belegjahr is narrowed to Int16 and Versandeinheit widened to Int64; values
 				// outside these ranges fail in conversion and land in the catch.
