@@ -250,7 +250,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
 										break;
 								}
 							}
-							catch { }
+							catch (Exception ex)
+							{
+								TraceLog.Logger.Error("Zusatzfeld " + fieldname + ": " + ex.Message + " " + Environment.NewLine + @"StackTrace:" + Environment.NewLine + ex.StackTrace);
+							}
 						}
 					}
 				}
@@ -376,7 +379,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
 												break;
 										}
 									}
-									catch { }
+									catch (Exception ex)
+									{
+										TraceLog.Logger.Error("Zusatzfeld " + fieldnameWithPrefix + ": " + ex.Message + " " + Environment.NewLine + "StackTrace:" + Environment.NewLine + ex.StackTrace);
+									}
 								}
 							}
 						}
