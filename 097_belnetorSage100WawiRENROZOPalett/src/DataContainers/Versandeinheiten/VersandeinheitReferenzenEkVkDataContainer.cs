@@ -132,9 +132,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
 				bo.BelPosId = dto[KeyField2].ToInt32();
                 bo.A0Empfaenger = dto["A0Empfaenger"].ToString();
                 bo.A0Matchcode = dto["A0Matchcode"].ToString();
-                // Belegdatum is written to the container but never read back, so the item keeps
-                // its previous date.
+                // Belegdatum is read back from the nullable DateTime stored in the container.
                 bo.Belegart = dto["Belegart"].ToString();
+                bo.Belegdatum = dto["Belegdatum"].ToNullableDateTime();
                 bo.Belegjahr = dto["Belegjahr"].ToInt16();
                 bo.Belegnummer = dto["Belegnummer"].ToString();
                 bo.BelegnummerFormatiert = dto["BelegnummerFormatiert"].ToString();
