@@ -107,8 +107,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 
         /// <summary>
         /// Builds the container straight from the decoded key without calling the manager, so only
-        /// the key fields are set and all position lists stay empty. The first three key parts are
-        /// read in this order: document ID, capture type, then the JSON.
+        /// the key fields are set and all position lists stay empty. The first four key parts are
+        /// read in this order: document ID, capture type, account, then the JSON.
         /// </summary>
         public override DataActionResult<DataContainer> GetItem(DataActionRequest request)
         {
@@ -121,7 +121,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                 {
                     BelID = keys[0].ToInt32(),
                     Erfassungsart = keys[1].ToInt16(),
-                    LadungstraegerErfassungJson = ConversionHelper.ToString(keys[2]),
+                    Kto = ConversionHelper.ToString(keys[2]),
+                    LadungstraegerErfassungJson = ConversionHelper.ToString(keys[3]),
                 };
                 FillDto(dtoContainer, boContainer);
                 return DataActionResult.Succeeded(dtoContainer);
