@@ -540,7 +540,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                 {
                     // The expiry date is restored from the parameter stored by
                     // LagerAssistendDataToPalPos.
-                    if (!c.Verfallsdatum.HasValue || DateTimeHelper.IsValidDate(c.Verfallsdatum))
+                    if (!c.Verfallsdatum.HasValue || !DateTimeHelper.IsValidDate(c.Verfallsdatum))
                         c.Verfallsdatum = ConversionHelper.ToDateTime(palPos.Chargen.FirstOrDefault(p => p.Charge == c.Charge).Parameters["PAL_POS_CH_Verfallsdatum"]);
                 });
 
