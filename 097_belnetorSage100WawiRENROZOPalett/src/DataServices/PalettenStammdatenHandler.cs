@@ -376,7 +376,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
             palettenStamm.Palette.LieferantPLZ = adresse.LieferPLZValue;
             palettenStamm.Palette.LieferantStrasse = adresse.LieferStrasseValue;
             palettenStamm.Palette.LieferantZusatz = adresse.LieferZusatzValue;
-            palettenStamm.Palette.KundeILN = ConversionHelper.ToString(adresse.UserDefinedFields["USER_ILN"].Value);
+            palettenStamm.Palette.LieferantILN = ConversionHelper.ToString(adresse.UserDefinedFields["USER_ILN"].Value);
             ParameterHelper.SetParameter(palettenStamm.Palette.Parameters, "SetDirtyTrue", -1);
         }
 
