@@ -349,12 +349,12 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
 				var mode = parameters.TryGetItem("_StandortBeruecksichtigen").Value.ToBoolean();
 
 				// Switching off first saves the current location in DisStandortKonfiguriert, but
-				// only where nothing has been saved yet and the value is not 'ohne'. It then sets
+				// only where the value is not 'ohne'. It then sets
 				// every row to 'ohne', so the order of these two statements matters.
 				if (!mode)
 				{
 					// standorte konfiguriert nicht beachten
-					var sql = "update abaDisStandortMapping set DisStandortKonfiguriert = DisStandort where Mandant = @mandant and DisStandortKonfiguriert is null and DisStandort <> 'ohne'";
+					var sql = "update abaDisStandortMapping set DisStandortKonfiguriert = DisStandort where Mandant = @mandant and DisStandort <> 'ohne'";
 					Mandant.MainDevice.Execute(sql, new { mandant = Mandant.Id });
 
 					// standort auf ohne setzen
