@@ -13,7 +13,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
     /// </summary>
     public class DispoSetLieferant : MacroProcessBase
     {
-        protected override string Name => "DispoStammdatenUpdate";
+        protected override string Name => "DispoSetLieferant";
 
         protected override NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage)
         {
