@@ -10,9 +10,9 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
     public class DispoGetMandantProperty : Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess.MacroProcessBase
     {
         /// <summary>
-        /// This name is shared with the supplier macros.
+        /// Reports the macro's own name.
         /// </summary>
-        protected override string Name => "DispoStammdatenUpdate";
+        protected override string Name => "DispoGetMandantProperty";
 
         protected override NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage)
         {
