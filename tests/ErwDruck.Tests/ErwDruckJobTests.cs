@@ -121,6 +121,18 @@ namespace ErwDruck.Tests
             }
         }
 
+        // EDR-03: a document larger than the rule's mail size limit sends no mail; the row ends as an error, not as sent.
+        [Fact]
+        public void EmailQueue_DocumentOverTheSizeLimit_IsAnError()
+        {
+            var man = Queued();
+            man.MainDevice.Execute("UPDATE abaErwDrucksteuerung SET EmailMaxGroesse = 0.000001 WHERE Mandant = 1 AND ID = 1");
+            new ErwDruckBelegeManager(man, ExecuteMode.Email).Execute();
+
+            Assert.Equal(2L, (long)Queue(man).IstEmailVersendet);
+            Assert.Contains("Mail-Anhang ist zu groß", (string)Queue(man).FehlerText);
+        }
+
         // EDR-05
         [Fact]
         public void ReplacePlatzhalterBeleg_FillsTheDocumentFields()
