@@ -63,5 +63,32 @@ namespace Disposition.Tests
                     man.MainDevice.RealConnection().Query(rows).Select(r => r.Mandant + ":" + r.DisStandort + ":" + r.DisStandortKonfiguriert).ToArray());
             }
         }
+
+        // DISPO-13: a location changed while location planning is on is the one kept at the next switch-off and restored
+        // at the next switch-on (macro and settings screen alike).
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void SetStandortBeruecksichtigen_KeepsALocationChangedWhileOn(bool viaSettingsScreen)
+        {
+            using (var man = Open("dispo-053-standort.sql"))
+            {
+                Action<bool> set = on =>
+                {
+                    if (!viaSettingsScreen) { Macro(man, "GrundlagenMandanteneinstellungen", out _, out _, "_Methode=SetStandortBeruecksichtigen", "_StandortBeruecksichtigen=" + (on ? "true" : "false")); return; }
+                    var manager = new belnetor.Sage100.Wawi.Disposition.RealTimeData.MandantenPropertyManager(man);
+                    var settings = manager.GetItem();
+                    settings.StandortBeruecksichtigen = on ? -1 : 0;
+                    manager.SetDisStandortMappingKonfiguriert(settings);
+                };
+                set(false);
+                set(true);
+                man.MainDevice.RealConnection().Execute("update abaDisStandortMapping set DisStandort = 'OST' where DisStandort = 'NORD'");
+                set(false);
+                set(true);
+                Assert.Equal(new[] { "OST", "SUED" },
+                    man.MainDevice.RealConnection().Query<string>("select DisStandort from abaDisStandortMapping where Mandant = 1 order by DisStandort").ToArray());
+            }
+        }
     }
 }
