@@ -673,9 +673,8 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
 
         /// <summary>
         /// Prints the queued labels once per distinct pair of report and printer, then marks that
-        /// group as printed. The return value reflects only the last group; an earlier failure is
-        /// hidden if the last group succeeds. Returns false without printing when the queue is
-        /// empty.
+        /// group as printed. Returns true only if every group printed. Returns false without
+        /// printing when the queue is empty.
         /// </summary>
         public bool Print(int connId = 0, int druckjobId = 0, bool readArtikelstamm = false)
         {
@@ -701,12 +700,14 @@ namespace belnetor.Sage100.Wawi.Etikettierung.BusinessLogic
                         druckItemList.Add(etikettItem);
                 }
 
+                success = true;
                 foreach (DruckArtikelItem druckItem in druckItemList)
                 {
-                    success = PrintDruckjob(druckItem.BerichtName, druckItem.DruckerName);
+                    bool gedruckt = PrintDruckjob(druckItem.BerichtName, druckItem.DruckerName);
+                    success = success && gedruckt;
                     // Rows are marked printed only for the group that just succeeded, so a failed
                     // group stays unmarked in the database.
-                    if (success) EtikettenDruckData.SetDruckEtikettenIstGedruckt(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _connId, _druckJob.Id, _mandant.Id, druckItem.BerichtName, druckItem.DruckerName);
+                    if (gedruckt) EtikettenDruckData.SetDruckEtikettenIstGedruckt(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(), _connId, _druckJob.Id, _mandant.Id, druckItem.BerichtName, druckItem.DruckerName);
                 }
 
                 return success;
