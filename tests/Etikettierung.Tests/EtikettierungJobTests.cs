@@ -56,6 +56,32 @@ namespace Etikettierung.Tests
             Assert.Equal("", EANFunctions.EANNummer(man, "E-200", 0) ?? "");
         }
 
+        // ETI-02: the last number of the company's range is taken; the next one would carry into the company number
+        [Fact]
+        public void NextFreeEanStopsAtTheEndOfTheCompanyRange()
+        {
+            var man = EtiDatabase.Open("eti-seed.sql");
+            man.MainDevice.GenericConnection.ExecuteNonQuery("UPDATE ELBELORArtikelVarianten SET EANNummer = '4012345999997' WHERE Artikelnummer = 'E-200'");
+            Assert.True(EANFunctions.EANNummernkreisIsFull(EANFunctions.GetNextFreeEAN(man)));
+        }
+
+        // ETI-03: a CAEN reader writes the SGTIN onto the single EPC tag in its field
+        [Fact]
+        public void CaenReaderWritesTheSgtin()
+        {
+            var dir = EtiDatabase.NewOutputFolder();
+            File.WriteAllText(Path.Combine(dir, "COM7.tags"), "E200AAAA0000000000000001\n");
+            var man = EtiDatabase.Open("eti-seed.sql", "eti-rfid.sql");
+            man.MainDevice.GenericConnection.ExecuteNonQuery("UPDATE ELBELORMandanten SET Wert = '0' WHERE Eigenschaft = 250200318");
+            var rfid = new RFIDFunctions(man, "E-100", new Renlarex.OfficeLine.Shared.ApplicationStateInfo());
+            rfid.ConnectReader();
+            rfid.Write();
+            rfid.CloseReader();
+
+            Assert.Equal(1, rfid.EtikettenBeschrieben);
+            Assert.Equal(rfid.SGTIN, File.ReadAllText(Path.Combine(dir, "COM7.tags")).Trim());
+        }
+
         // ETI-03
         [Fact]
         public void RfidTagGetsTheSgtinOfTheArticle()
