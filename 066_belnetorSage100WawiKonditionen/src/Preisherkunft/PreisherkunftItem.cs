@@ -666,15 +666,15 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                 {
                     case 1:
                         Bezeichnung = pos.Parent.Rabatttext1;
-                        Prozentsatz = pos.Parent.Rabattbetrag1;
+                        Prozentsatz = pos.Parent.Rabatt1;
                         break;
                     case 2:
                         Bezeichnung = pos.Parent.Rabatttext2;
-                        Prozentsatz = pos.Parent.Rabattbetrag2;
+                        Prozentsatz = pos.Parent.Rabatt2;
                         break;
                     case 3:
                         Bezeichnung = pos.Parent.Rabatttext3;
-                        Prozentsatz = pos.Parent.Rabattbetrag3;
+                        Prozentsatz = pos.Parent.Rabatt3;
                         break;
                 }
 
