@@ -316,7 +316,11 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
 
                     itm = _itemCollection[i];
                     prevIt = itm.GetPreviousItem();
-                    if (prevIt == null) continue;
+                    if (prevIt == null)
+                    {
+                        if (itm == this) break;
+                        continue;
+                    }
 
                     // When the loop starts mid-chain, the running value is seeded from the row
                     // just before the start row.
@@ -345,7 +349,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.Preisherkunft
                         case PreisherkunftTyp.BelegErgebnis2:
                             break;
                         default:
-                            throw new OfficeLineException(25020, string.Format("Preisherkunft '{0}' ist ungültig.", Preisherkunft));
+                            throw new OfficeLineException(25020, string.Format("Preisherkunft '{0}' ist ungültig.", itm.Preisherkunft));
                     }
                     // Only deduction rows lower the running total. Cost, result and price rows
                     // just carry the previous total forward here, and their own value is set
