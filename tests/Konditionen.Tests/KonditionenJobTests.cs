@@ -56,6 +56,31 @@ namespace Konditionen.Tests
             Assert.Equal(4801L, (long)rows[1].BelId);
         }
 
+        // KOND-02: saving the document twice keeps its document-level conditions (BelPosID 0) once
+        [Fact]
+        public void Insert_Twice_KeepsTheDocumentConditionsOnce()
+        {
+            var man = KonditionenDatabase.Open();
+            var beleg = Invoice(man);
+            var list = new KonditionList();
+            list.AddRange(KonditionenVKData.GetReferenz(man, 48011).Take(1));
+            beleg.SetKonditionen(list);
+            KonditionenVKData.Insert(man, beleg);
+            KonditionenVKData.Insert(man, beleg);
+
+            Assert.Equal(1, man.MainDevice.ExecuteScalar<int>("SELECT COUNT(*) FROM abaKondVKBelPos WHERE Mandant = 1 AND BelId = 4801 AND BelPosID = 0"));
+        }
+
+        // saving a condition's article row whose article number and variant are empty updates the stored row
+        [Fact]
+        public void SaveArtikel_WithEmptyKeyColumns_KeepsOneRow()
+        {
+            var man = KonditionenDatabase.Open();
+            KonditionenArtikelData.Save(man, new belnetor.Sage100.Wawi.Konditionen.Entities.KonditionArtikelItem { Mandant = 1, KonditionID = 1, Artikelgruppe = "G1", StaffelRabatt = 5 });
+
+            Assert.Equal(1, man.MainDevice.ExecuteScalar<int>("SELECT COUNT(*) FROM abaKonditionArtikel WHERE Mandant = 1 AND KonditionID = 1"));
+        }
+
         // KOND-03
         [Fact]
         public void UebergabePelriroKonditionen_PostsTheBonusToAccounting()
