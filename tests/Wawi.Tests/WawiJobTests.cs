@@ -209,6 +209,18 @@ namespace Wawi.Tests
             }
         }
 
+        // KH-04: dropping customer D100 outside every level takes its address out of the hierarchy
+        [Fact]
+        public void DragDrop_KundeOutOfHierarchy_ClearsItsAddress()
+        {
+            using (var man = WawiDatabase.Open(WawiDatabase.NewFile("kundenhierarchie.sql")))
+            {
+                var ok = new KundenhierarchieDragDropService().Drop(new TreeDragDropRequest { DragDropType = DragDropType.Move, TargetRow = Ebene("", "", "", "", ""), SourceRows = new RowSet { Ebene("Kunde", "D100", "K9", "Z9", "I9", 7001) } });
+                Assert.True(ok.Success, ok.Error);
+                Assert.Null(man.MainDevice.QueryFirstOrDefault<string>("select USER_Kontor from ELBELORAdressen where Mandant = 1 and Adresse = 7001"));
+            }
+        }
+
         // PZA-01 (app 91), MUT-04 (app 96), KH-05 (app 55): the licence edits end at the licence library's refusal (the
         // calls return without a message, the licence read behind each edit is refused).
         [Fact]
