@@ -56,7 +56,8 @@ namespace belnetor.Sage100.Wawi.Pps.BusinessLogic
 				beleg.Terminieren();
 				beleg.Recalc(mitUnterauftraege);
 				beleg.Save();
-				beleg.Einlasten(einlastenSofort);
+				if (einlastenSofort)
+					beleg.Einlasten(mitUnterauftraege);
 			}
 			catch (Exception ex)
 			{
