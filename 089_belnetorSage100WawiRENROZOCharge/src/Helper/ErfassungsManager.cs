@@ -539,7 +539,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 						}
                     });
 					// Neue Artikel anhängen
-					changedMerkmale.AddRange(currentMerkmale.SkipWhile((m) => listDbState.Any((mDb) => mDb.MerkmalID  == m.MerkmalID )));
+					changedMerkmale.AddRange(currentMerkmale.Where((m) => !listDbState.Any((mDb) => mDb.MerkmalID  == m.MerkmalID )));
 				}
 
 				// IDs löschen
@@ -717,7 +717,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 						});
                     });
 					// Neue Analysemerkmale anhängen
-					changedMerkmale.AddRange(currentMerkmale.SkipWhile((m) => listDbState.Any((mDb) => mDb.ID == m.ID)));
+					changedMerkmale.AddRange(currentMerkmale.Where((m) => !listDbState.Any((mDb) => mDb.ID == m.ID)));
                 }
 
                 // IDs löschen
@@ -813,7 +813,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 					// Gelöschte
                     listDbState.ForEach((mDb) =>
                     {
-						if (currentMerkmale.All((m) => m.ID != 0 && m.ID != mDb.ID))
+						if (currentMerkmale.All((m) => m.ID != mDb.ID))
 							deletedMerkmalIds.Add(mDb.ID);
 
                     });
@@ -827,7 +827,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper
 						});
                     });
 					// Neue Analysemerkmale anhängen
-					changedMerkmale.AddRange(currentMerkmale.SkipWhile((m) => listDbState.Any((mDb) => mDb.ID == m.ID)));
+					changedMerkmale.AddRange(currentMerkmale.Where((m) => !listDbState.Any((mDb) => mDb.ID == m.ID)));
 				}
 
 				// IDs löschen
