@@ -9,7 +9,7 @@ namespace Pps.Tests
     {
         private static string Plugin<T>() => typeof(T).Assembly.Location;
 
-        // PPS-07: the production quantity of order 1001 (10) is handed back as Fertigungsmenge; an unknown order gives 0.
+        // PPS-07: the production quantity of order 1001 (10, then 2.5) is handed back as Fertigungsmenge; an unknown order gives 0.
         [Fact]
         public void CalcFertigungsmenge_ReadsTheOrder()
         {
@@ -17,6 +17,10 @@ namespace Pps.Tests
             var plugin = Plugin<belnetor.Sage100.Wawi.Pps.RealTimeData.Macros.CalcFertigungsmenge>();
             Assert.Contains("Fertigungsmenge = 10", TestHost.Run(db, "--plugin", plugin, "macro", "CalcFertigungsmenge", "FaBelegSource=1001"));
             Assert.Contains("Fertigungsmenge = 0", TestHost.Run(db, "--plugin", plugin, "macro", "CalcFertigungsmenge", "FaBelegSource=4711"));
+            // a fractional quantity comes back whole, not rounded to an integer
+            using (var man = TestHost.Open(db))
+                man.MainDevice.Execute("UPDATE ELBELORPpsFaBelege SET Fertigungmenge = 2.5 WHERE Mandant = 1 AND BelID = 1001");
+            Assert.Contains("Fertigungsmenge = 2.5", TestHost.Run(db, "--plugin", plugin, "macro", "CalcFertigungsmenge", "FaBelegSource=1001"));
         }
 
         // PPS-05: the withdrawal place chosen for order 1001 (place 2) goes to its material line of M-200, whose article asks
