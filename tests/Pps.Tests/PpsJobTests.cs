@@ -155,5 +155,19 @@ namespace Pps.Tests
                 Assert.Throws<InvalidOperationException>(() => RueckmeldungProvider.CreateRueckmeldung(man, 1001, 2, artikel, artikel.Varianten.First(), new MengePositionItem { MengeBasis = 1 }));
             }
         }
+
+        // PPS-04: splitting order 1001 without "book at once" takes it out of capacity planning and leaves it unbooked.
+        [Fact]
+        public void SplittenFa_OhneSofortEinlasten_BleibtNichtEingelastet()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var man = TestHost.Open(db))
+            {
+                man.MainDevice.Execute("UPDATE ELBELORPpsFaBelege SET IstEingelastet = -1 WHERE Mandant = 1 AND BelID = 1001");
+                new belnetor.Sage100.Wawi.Pps.BusinessLogic.FertigungsauftragManager().SplittenFa(man, 0, 0,
+                    new List<Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg> { FertigungsAuftragProvider.Get(man, 1001) }, false, new DateTime(2026, 12, 19), 5, false);
+            }
+            Assert.Equal(0, TestHost.Scalar<int>(db, "select IstEingelastet from ELBELORPpsFaBelege where BelID = 1001"));
+        }
     }
 }
