@@ -24,10 +24,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Jobs
 
 		public override void Execute()
 		{
-			// NoWait lock; the result is not checked, so the import runs even when the semaphore
-			// could not be acquired.
-			using (this.Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten, SemaphoreLockMode.NoWait))
+			// NoWait lock; when another import holds it, this run ends without importing.
+			using (var sema = this.Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten, SemaphoreLockMode.NoWait))
 			{
+				if (sema.Failed)
+					return;
 				TableImportManager manager = new TableImportManager(this.Mandant, ModeVerarbeitungPps);
 				manager.Prepare();
 				manager.Execute();
