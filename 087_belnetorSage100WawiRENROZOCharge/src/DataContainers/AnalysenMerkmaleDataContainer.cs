@@ -91,7 +91,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers
                 dto.KeyValue = DataContainerHelper.EncodeKeys(bo.MerkmalID.ToString());
                 // Without a timestamp, eight zero bytes are encoded, so the container always
                 // carries a version stamp.
-                dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
                 dto.Fill("Mandant", bo.Mandant);
                 dto.Fill(KeyField1, bo.MerkmalID);
                 dto.Fill("Bezeichnung", bo.Bezeichnung);

@@ -103,7 +103,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
 				dto.KeyValue = DataContainerHelper.EncodeKeys(new string[] { bo.AnalysenID.ToString() });
 				// Without a timestamp, an 8-byte all-zero stamp is sent so VersionStamp is never
 				// null.
-				dto.VersionStamp = bo.Timestamp != null ? StringExtensions.Base64Encode(ConverterTools.ByteArrayToString(bo.Timestamp)) : StringExtensions.Base64Encode(ConverterTools.ByteArrayToString2(new byte[8]));
+				dto.VersionStamp = bo.Timestamp != null ? StringExtensions.Base64Encode(ConverterTools.ByteArrayToString(bo.Timestamp)) : StringExtensions.Base64Encode(ConverterTools.ByteArrayToString(new byte[8]));
 
 
 				dto.Fill(KeyField1, bo.AnalysenID);

@@ -307,7 +307,7 @@ public class ChargeMainDataContainer : DataContainer
             dto.KeyValue = DataContainerHelper.EncodeKeys((bo.Artikel == null) ? new[] { String.Empty, String.Empty, "0" } : new[] { bo.Artikel, bo.Charge, bo.AuspraegungId.ToString() });
 
             // VersionStamp
-            dto.VersionStamp = (bo.Timestamp != null) ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new Byte[8]).Base64Encode();
+            dto.VersionStamp = (bo.Timestamp != null) ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new Byte[8]).Base64Encode();
 
             // Einzelfelder
             dto.Fill(KeyField1, bo.Artikel);

@@ -97,7 +97,7 @@ public class ChargeReferenzenEkVkDataContainer : DataContainer
 
             // If the item has no timestamp, an eight-byte zero array is encoded instead, so
             // outgoing containers always carry a VersionStamp.
-            dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+            dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
             dto.Fill(KeyField1, bo.BelId);
             dto.Fill(KeyField2, bo.BelPosId);

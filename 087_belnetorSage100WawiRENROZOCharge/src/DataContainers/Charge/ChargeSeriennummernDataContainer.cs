@@ -113,7 +113,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                                                                                 );
                 // TimeStamp
                 dto.VersionStamp = bo.Timestamp != null ? belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : 
-                        belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                        belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // Fill DTO
                 dto.Fill(KeyField1, bo.RueckmeldungId);

@@ -74,7 +74,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                 // The release number is encoded twice as key parts; FillBoIntern only reads the
                 // first one.
                 dto.KeyValue = DataContainerHelper.EncodeKeys(new string[] { bo.Sonderfreigabe.ToString(), bo.Sonderfreigabe.ToString() });
-                dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
                 dto.Fill(KeyField1, bo.Sonderfreigabe);
                 dto.Fill("Bezeichnung", bo.Bezeichnung);
                 dto.Fill("FreigabeDatum", bo.FreigabeDatum.ToNullableDateTime());

@@ -80,7 +80,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                 // always has a version stamp.
                 dto.VersionStamp = bo.Timestamp != null
                     ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode()
-                    : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                    : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
                   
                 dto.Fill(KeyField1, bo.Sperrgrund);
                 dto.Fill("Bezeichnung", bo.Bezeichnung);

@@ -63,7 +63,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
 				dto.KeyValue = DataContainerHelper.EncodeKeys(new string[] { bo.Id.ToString() });
 				// A record without a timestamp gets a version stamp built from eight zero bytes,
 				// so the container always carries one.
-				dto.VersionStamp = (bo.Timestamp != null) ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+				dto.VersionStamp = (bo.Timestamp != null) ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				dto.Fill(KeyField1, bo.Id);
 				dto.Fill("Mandant", bo.Mandant);

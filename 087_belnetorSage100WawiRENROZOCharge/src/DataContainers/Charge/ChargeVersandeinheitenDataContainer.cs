@@ -61,7 +61,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
 				// A shipping unit number of 0 produces an empty first and second key with "0" as
 				// the third, instead of the real Belegjahr and StId.
 				dto.KeyValue = DataContainerHelper.EncodeKeys(bo.Versandeinheit == 0 ? new string[] { string.Empty, string.Empty, "0" } : new string[] { bo.Versandeinheit.ToString(), bo.Belegjahr.ToString(), bo.StId.ToString() });
-				dto.VersionStamp = (bo.Timestamp != null) ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+				dto.VersionStamp = (bo.Timestamp != null) ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				// Only a positive shipping unit number is written, as a string; zero or negative
 				// values go out as null.

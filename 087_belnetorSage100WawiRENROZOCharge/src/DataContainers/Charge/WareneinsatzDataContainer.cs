@@ -96,7 +96,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                 // in its place, so the field is never null on the way out.
                 dto.VersionStamp = bo.Timestamp != null
                     ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode()
-                    : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                    : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
                 FillDataContainerChildren(dto, bo);
             }
             catch (Exception e)

@@ -96,7 +96,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                 // A missing row version is sent as eight zero bytes so the container always
                 // carries a version stamp; it is read back in FillBoWareneinsatz, so the two
                 // encodings must stay inverse.
-                dto.VersionStamp = bo.Timestamp == null ? (ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode()) : ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode();
+                dto.VersionStamp = bo.Timestamp == null ? (ConverterTools.ByteArrayToString(new byte[8]).Base64Encode()) : ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode();
 
                 dto.Fill(KeyField1, bo.ID);
 
