@@ -115,5 +115,24 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaDruckChargenSerienNr where Kennzeichen = 'C' and IstGedruckt = 0", null));
             Assert.NotEqual(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaDruckChargenSerienNr where Kennzeichen <> 'C' and IstGedruckt = 0", null));
         }
+
+        // RNZ-33: while another run holds the job's lock, the batch label job prints nothing and leaves the labels pending.
+        [Fact]
+        public void ChargenEtikettDruck_NichtWaehrendAndererLauf()
+        {
+            var file = PalDatabase.NewFile();
+            var other = PalDatabase.Open(file);
+            var man = PalDatabase.Open(file);
+            var dir = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "rnz33-" + Guid.NewGuid().ToString("N"));
+            Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", dir);
+            using (var sem = other.MultiUserServiceMain.AquireSemaphore(ChargenEtikettPrintJob.SemphoreAutoverarbeiten, Renlarex.Core.MultiUser.SemaphoreLockMode.Exclusive))
+            {
+                Assert.False(sem.Failed);
+                try { new ChargenEtikettPrintJob(man).Execute(); }
+                finally { Environment.SetEnvironmentVariable("BELNETOR_PRINT_DIR", null); }
+            }
+            Assert.False(System.IO.Directory.Exists(dir) && System.IO.Directory.GetFiles(dir).Length > 0);
+            Assert.NotEqual(0, man.MainDevice.ExecuteScalar<int>("select count(*) from abaDruckChargenSerienNr where Kennzeichen = 'C' and IstGedruckt = 0", null));
+        }
     }
 }
