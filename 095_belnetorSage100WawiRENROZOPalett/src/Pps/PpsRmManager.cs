@@ -76,7 +76,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
         if (!istFremdFertigung.HasValue)
         {
           bool? nullable = istFremdFertigung;
-          bool flag = FertigungsAuftragProvider.IsFremdFertigung(this._man, rm.AuspraegungsHandle);
+          bool flag = FertigungsAuftragProvider.IsFremdFertigung(this._man, rm.BelegHandle);
           istFremdFertigung = new bool?(nullable.GetValueOrDefault() | flag);
         }
         if (rm.Lagerplaetze == null)
