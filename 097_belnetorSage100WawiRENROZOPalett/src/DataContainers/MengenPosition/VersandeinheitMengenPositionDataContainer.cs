@@ -134,7 +134,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Men
                      string.IsNullOrEmpty(bo.CollectionKey) ? new string[] { "" } : new string[] { bo.CollectionKey });
 
                 // VersionStamp für neuen DataContainer (8 Bytes 0)
-                dto.VersionStamp = ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                dto.VersionStamp = ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // Daten des DataContainers füllen
                 dto.Fill(KeyField1, bo.CollectionKey);
