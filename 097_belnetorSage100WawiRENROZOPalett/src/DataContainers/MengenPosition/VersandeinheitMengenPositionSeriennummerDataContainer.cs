@@ -114,7 +114,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Men
 					string.IsNullOrEmpty(bo.Seriennummer) ? new [] { "" } : new [] { bo.Seriennummer });
 				// No version stamp exists for this record, so an eight-byte zero stamp is always
 				// sent.
-				dto.VersionStamp = ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+				dto.VersionStamp = ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				// primitive type properties
 				// key fields are normally just filled with default values
