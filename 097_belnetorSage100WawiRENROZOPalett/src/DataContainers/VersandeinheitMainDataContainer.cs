@@ -226,12 +226,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
                     DataContainerHelper.EncodeKeys(bo.Versandeinheit.ToString(),bo.Belegjahr.ToString()) ;
 
                 // With no row timestamp, an 8-byte zero array is encoded so VersionStamp is never
-                // null. That branch uses ByteArrayToString2, while the other branch uses
-                // ByteArrayToString.
+                // null.
                 if (bo.Timestamp != null)
                     dto.VersionStamp = ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode();
                 else
-                    dto.VersionStamp = ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                    dto.VersionStamp = ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 dto.Fill(KeyField1, bo.Versandeinheit);
                 dto.Fill(KeyField2, bo.Belegjahr);
