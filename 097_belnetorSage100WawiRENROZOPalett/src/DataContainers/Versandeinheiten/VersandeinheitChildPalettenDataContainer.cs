@@ -147,7 +147,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
                 // version stamp.
                 dto.VersionStamp = bo.Timestamp != null
                     ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode()
-                    : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                    : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // Key fields are also stored as plain fields, although FillBoIntern takes them
                 // only from the encoded key.
