@@ -142,7 +142,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
                 // never null on the way out.
                 dto.VersionStamp = bo.Timestamp != null
                     ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode()
-                    : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                    : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // Field names are the contract with the reader side; renaming one here without
                 // FillBoIntern loses that value on the way back.
