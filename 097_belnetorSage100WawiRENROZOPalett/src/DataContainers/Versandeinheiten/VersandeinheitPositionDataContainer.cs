@@ -147,7 +147,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
                 dto.KeyValue = DataContainerHelper.EncodeKeys(bo.Versandeinheit == 0 ? new[] { "0", "0", "0" } : new[] { bo.Versandeinheit.ToString(), bo.Belegjahr.ToString(), bo.StID.ToString() });
 				// The version stamp is always built from eight zero bytes, so it never reflects a
 				// stored row version.
-				dto.VersionStamp = ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+				dto.VersionStamp = ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				dto.Fill(KeyField1, bo.Versandeinheit);
 				dto.Fill(KeyField2, bo.Belegjahr);
