@@ -79,7 +79,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
 				// Both IDs go into the key as they are, with no special case for zero, unlike the
 				// tracking container.
 				dto.KeyValue = belnetor.Sage100.RealTimeData.Helper.DataContainerHelper.EncodeKeys(new [] { bo.BelId.ToString(), bo.BelPosId.ToString() });
-				dto.VersionStamp = bo.Timestamp != null ? belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+				dto.VersionStamp = bo.Timestamp != null ? belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				// IstEinkauf tells a purchase line apart from a sales line; the key alone does not
 				// carry this.
