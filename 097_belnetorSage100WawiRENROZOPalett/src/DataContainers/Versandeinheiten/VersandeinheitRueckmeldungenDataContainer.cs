@@ -78,7 +78,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
 					bo.RueckmeldungId == 0 ? new [] { "0" } : new [] { bo.RueckmeldungId.ToString() });
                 // A missing timestamp is sent as an eight-byte zero stamp so the container never
                 // carries a null version stamp.
-                dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                dto.VersionStamp = bo.Timestamp != null ? ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				// primitive type properties
 				// key fields are normally just filled with default values
