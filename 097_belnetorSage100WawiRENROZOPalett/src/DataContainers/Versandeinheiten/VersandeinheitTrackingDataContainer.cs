@@ -97,9 +97,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
 				// one-element key.
 				dto.KeyValue = belnetor.Sage100.RealTimeData.Helper.DataContainerHelper.EncodeKeys(bo.TrackingID == 0 ? new [] { "0" } : new [] { bo.TrackingID.ToString() });
 				// Without a timestamp, an eight-byte zero array is encoded instead, so
-				// VersionStamp is never null after filling. This branch uses ByteArrayToString2,
-				// not ByteArrayToString.
-				dto.VersionStamp = bo.Timestamp != null ? belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+				// VersionStamp is never null after filling.
+				dto.VersionStamp = bo.Timestamp != null ? belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode() : belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
 				dto.Fill(KeyField1, bo.TrackingID);
 
