@@ -302,8 +302,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
                                 dto.Fill(field, null);
                             else
                             {
-                                // A value that fails to convert is skipped silently, so that field
-                                // is simply missing from dto. The other fields are still filled.
+                                // A value that fails to convert is logged and missing from dto.
+                                // The other fields are still filled.
                                 try
                                 {
                                     switch (udf.Type)
@@ -328,7 +328,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
                                             break;
                                     }
                                 }
-                                catch { }
+                                catch (Exception ex)
+                                {
+                                    TraceLog.Logger.Error("Zusatzfeld " + field + ": " + ex.Message + " " + Environment.NewLine + "StackTrace:" + Environment.NewLine + ex.StackTrace);
+                                }
                             }
 
                         }
@@ -475,7 +478,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
                                 }
                                 else
                                 {
-                                    // A value that fails to convert is ignored, and that UDF keeps
+                                    // A value that fails to convert is logged, and that UDF keeps
                                     // its previous value.
                                     try
                                     {
@@ -512,7 +515,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
                                                 break;
                                         }
                                     }
-                                    catch { }
+                                    catch (Exception ex)
+                                    {
+                                        TraceLog.Logger.Error("Zusatzfeld " + field + ": " + ex.Message + " " + Environment.NewLine + "StackTrace:" + Environment.NewLine + ex.StackTrace);
+                                    }
                                 }
                             }
                         }
