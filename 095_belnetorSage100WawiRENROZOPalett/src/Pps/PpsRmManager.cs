@@ -173,7 +173,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
               return lagerplatzId.GetValueOrDefault() == platzId & lagerplatzId.HasValue;
             }));
           if (!string.IsNullOrWhiteSpace(menge.Charge))
-            source = source.Where<PalPosRefFlatItem>((Func<PalPosRefFlatItem, bool>) (p => menge.Charge.ToLower() == p.Charge.ToLower()));
+            source = source.Where<PalPosRefFlatItem>((Func<PalPosRefFlatItem, bool>) (p => menge.Charge.ToLower() == p.Charge?.ToLower()));
           foreach (PalPosRefFlatItem palPosRef in source)
           {
             PalettePosItem palPos = this._palettenManager.GetPalettePos(palPosRef.Versandeinheit, palPosRef.Belegjahr, palPosRef.StID);
