@@ -223,6 +223,18 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(10m, dev.ExecuteScalar<decimal>("select c.Menge from abaTrackingPalettenPosChargen c join abaTrackingEvent e on e.TrackingID = c.TrackingID where e.EventHauptId = 5001 and e.LagerWirkung = -1", null));
         }
 
+        // RNZ-31: with label scans booked per workstation (250203929 = 4) the workstation's own row decides: 07 books at once,
+        // 08 does not.
+        [Fact]
+        public void ArbeitsplatzFertigscannen_JeArbeitsplatz()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "data", "pal-arbeitsplatz-seed.sql") });
+            var man = PalDatabase.Open(file);
+            Assert.True(ArbeitsplatzData.ArbeitsplatzFertigscannen(man, "07"));
+            Assert.False(ArbeitsplatzData.ArbeitsplatzFertigscannen(man, "08"));
+        }
+
         // Rules the bookings rest on: merging copies of a pallet adds up quantities by position; collections merge or
         // replace by key and extract; a pallet taken into a father is his child until removed.
         [Fact]
