@@ -194,7 +194,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                 KeyValue = DataContainerHelper.EncodeKeys(bo.BelPosID.ToString());
                 // The version stamp is always derived from eight zero bytes, so every container
                 // filled here carries the same stamp regardless of the data.
-                VersionStamp = ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                VersionStamp = ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // Children are filled last, after header, key and stamp are set. Any exception is
                 // logged and rethrown unchanged, so the container may be left partly filled.

@@ -175,7 +175,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                 // The key holds BelPosID only.
                 KeyValue = DataContainerHelper.EncodeKeys(bo.BelPosID.ToString());
                 // The stamp always comes from eight zero bytes and does not track changes.
-                VersionStamp = ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                VersionStamp = ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // Children are built last. On any exception the error is logged and rethrown, and
                 // the container may stay partly filled.

@@ -163,7 +163,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                 KeyValue = DataContainerHelper.EncodeKeys((bo.Artikelnummer == null) ? new string[] { String.Empty, "0" } : new string[] { bo.Artikelnummer, bo.AuspraegungID.ToString() });
 
                 // VersionStamp
-                VersionStamp = belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString2(new byte[8]).Base64Encode();
+                VersionStamp = belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(new byte[8]).Base64Encode();
 
                 // The display field always mirrors the text with titles. Any value filled
                 // separately for it is overwritten here.

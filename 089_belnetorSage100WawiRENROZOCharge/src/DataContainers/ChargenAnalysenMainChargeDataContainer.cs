@@ -211,7 +211,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                     new string[] { bo.Artikelnummer, bo.Charge, bo.AuspraegungID.ToString() });
 
                 // VersionStamp Test                                           --------------------------------------------
-                this.VersionStamp = StringExtensions.Base64Encode(ConverterTools.ByteArrayToString2(new byte[8]));
+                this.VersionStamp = StringExtensions.Base64Encode(ConverterTools.ByteArrayToString(new byte[8]));
 
                 // temp                                                        --------------------------------------------
                 // Anzeigemode der textuellen Wiedergabe der Variante einstellen
