@@ -16,8 +16,9 @@ namespace Renlarex.OfficeLine.Engine
         {
             using (var cmd = _man.MainDevice.ConnectionAdoNet.RealConnection.CreateCommand())
             {
-                cmd.CommandText = "SELECT Steuersatz FROM ELBELORSteuertabelle WHERE Steuercode = @code ORDER BY CASE WHEN Land = '*' THEN 0 ELSE 1 END";
+                cmd.CommandText = "SELECT Steuersatz FROM ELBELORSteuertabelle WHERE Mandant = @m AND Steuercode = @code ORDER BY CASE WHEN Land = '*' THEN 0 ELSE 1 END";
                 var p = cmd.CreateParameter(); p.ParameterName = "@code"; p.Value = Steuercode; cmd.Parameters.Add(p);
+                var m = cmd.CreateParameter(); m.ParameterName = "@m"; m.Value = _man.Id; cmd.Parameters.Add(m);
                 var v = cmd.ExecuteScalar();
                 return v == null || v is DBNull ? 0m : Convert.ToDecimal(v);
             }
