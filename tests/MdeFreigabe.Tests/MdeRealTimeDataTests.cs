@@ -281,5 +281,16 @@ namespace MdeFreigabe.Tests
                 Assert.Contains(rows, r => (string)r["Text"] == "Pos.: 1 (A-100 Schraube M6 (7 Stk))");
             }
         }
+
+        [Fact]
+        public void Tree_view_still_shows_the_document_when_it_holds_a_text_position()
+        {
+            using (var man = Open())
+            {
+                man.MainDevice.ConnectionAdoNet.RealConnection.Execute("INSERT INTO abaMdeBelegePositionen (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, PosIndex, Bezeichnung1, Menge, MengeBasis, MengeVerarbeitet, Status, PosType) VALUES (1, 'MDE02', 5, 2612170001, 2, 2, 'Hinweis', 0, 0, 0, 1, 3)");
+                var rows = new TreeStrukturansicht().Run(man, Parameters("RecordKey=[5:MDE02:2612170001]", "SaveMode=0"), new RowSet());
+                Assert.Contains(rows, r => (string)r["Text"] == "Pos.: 1 (A-100 Schraube M6 (7 Stk))");
+            }
+        }
     }
 }
