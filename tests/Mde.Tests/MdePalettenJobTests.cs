@@ -169,6 +169,19 @@ namespace Mde.Tests
                 Assert.Equal(1L, Convert.ToInt64(MdeDatabase.Scalar(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungenJobs")));
         }
 
+        // MDE-28 (serial number): with A-200 serial-managed, the missing serial SN-0001 is booked with its one unit.
+        [Fact]
+        public void FehlbestandBuchen_BooksOneUnitForAMissingSerialNumber()
+        {
+            var file = NewFile();
+            using (var man = MdeDatabase.Open(file))
+                MdeDatabase.Scalar(man, "UPDATE abaMdeBelegePositionen SET Nachweispflicht = 3 WHERE MdeBelID = " + Wareneingang + " AND MdeBelPosID = 2");
+            var connId = System.Text.RegularExpressions.Regex.Match(Macro(file, "MdeBelegFehlbestandValidate", "$Me($IndexSelected).RecordKey=[7:MDE01:2612180001]"), @"_ConnId = (\d+)").Groups[1].Value;
+            Assert.Contains("_LagerJobID = 1", Macro(file, "MdeBelegFehlbestandBuchen", "RecordKey=[" + connId + ":A-200:0:11::SN-0001]"));
+            using (var man = MdeDatabase.Open(file))
+                Assert.Equal(1m, Convert.ToDecimal(MdeDatabase.Scalar(man, "SELECT MengeBasis FROM ELBELORLagerplatzbuchungen WHERE Job = 1 AND Artikelnummer = 'A-200'")));
+        }
+
         // MDE-28 (error path): a check without the selected document's key cancels with the parameter's name.
         [Fact]
         public void FehlbestandValidate_WithoutKey_Cancels()
