@@ -11,7 +11,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
 {
     public class DispoArtikelStatBenutzerCalculateRav : MacroProcessBase
     {
-        protected override string Name => "DispoArtikelStatBenutzerCalculate";
+        protected override string Name => "DispoArtikelStatBenutzerCalculateRav";
 
         protected override NamedParameters Execute(NamedParameters parameters, ref bool cancel, ref string cancelMessage)
         {

@@ -397,9 +397,7 @@ namespace belnetor.Sage100.Wawi.Disposition.RealTimeData.Macros
 		{
 			get
 			{
-				// The reported name is EinkaufsbelegErstellen, even though the class creates sales
-				// documents. Callers must use this name.
-				return "EinkaufsbelegErstellen";
+				return "VerkaufsbelegErstellen";
 			}
 		}
 
