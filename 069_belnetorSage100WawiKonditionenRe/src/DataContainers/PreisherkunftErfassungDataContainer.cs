@@ -68,7 +68,7 @@ namespace belnetor.Sage100.Wawi.Konditionen.RealTimeData.DataContainers
 					// VersionStamp is the record's timestamp, converted to a string and then
 					// Base64-encoded. FillFromDataContainer reverses both steps.
 					if (bo.Timestamp != null)
-						dto.VersionStamp = Renlarex.Core.Tools.StringExtensions.Base64Encode(belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString2(bo.Timestamp));
+						dto.VersionStamp = Renlarex.Core.Tools.StringExtensions.Base64Encode(belnetor.Sage100.RealTimeData.Helper.ConverterTools.ByteArrayToString(bo.Timestamp));
 					if (dto.KeyValue == null) dto.KeyValue = String.Empty;
 					if (dto.VersionStamp == null) dto.VersionStamp = String.Empty;
 					// UuidValue must not be null.

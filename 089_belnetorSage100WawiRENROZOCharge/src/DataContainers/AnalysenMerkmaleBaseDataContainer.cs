@@ -66,7 +66,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 			{
 				// Optimistic Locking
 				if (bo.Timestamp != null)
-					VersionStamp = TS.Base64Encode(ConverterTools.ByteArrayToString2(bo.Timestamp));
+					VersionStamp = TS.Base64Encode(ConverterTools.ByteArrayToString(bo.Timestamp));
 
 				// für Item
 				Fill("Mandant", bo.Mandant);

@@ -56,7 +56,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                 KeyValue = DataContainerHelper.EncodeKeys(
                         bo.ID.ToString()
                         );
-                if (bo.Timestamp != null) VersionStamp = ConverterTools.ByteArrayToString2(bo.Timestamp).Base64Encode();
+                if (bo.Timestamp != null) VersionStamp = ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode();
                 Fill("Mandant", bo.Mandant);
                 Fill(KeyField1, bo.ID);
                 Fill("Artikelnummer", bo.Artikelnummer);

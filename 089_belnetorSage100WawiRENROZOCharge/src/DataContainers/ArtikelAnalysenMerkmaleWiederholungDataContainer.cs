@@ -52,7 +52,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
                     }
                     : new[] { string.Empty, "0", "0", string.Empty });
                 // Without a timestamp the version stamp is left unset, so a new item carries none.
-                if (bo.Timestamp != null) VersionStamp = ConverterTools.ByteArrayToString2(bo.Timestamp).Base64Encode();
+                if (bo.Timestamp != null) VersionStamp = ConverterTools.ByteArrayToString(bo.Timestamp).Base64Encode();
                 Fill("Mandant", bo.Mandant);
                 Fill(KeyField1, bo.Artikelnummer);
                 Fill(KeyField2, bo.AuspraegungID);
