@@ -139,12 +139,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                 var status = itemSuccess.Status;
                 var messages = itemSuccess.Messages;
                 // For a migrated record warnings are never ignored, so they are always reported;
-                // the status set here is overwritten below with the status from
-                // BuildResultMessages.
+                // the status from BuildResultMessages is then replaced with Ok.
                 if (Migrated)
                 {
                     this.BuildResultMessages(item, false, false, errorlist, ref status, ref messages);
-                    itemSuccess.Status = DataActionResultStatus.Ok;
+                    status = DataActionResultStatus.Ok;
                 }
                 else
                 {
