@@ -219,7 +219,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                         }
 
                         // --- Variantentext
-                        var variante = Mandant.MainDevice.Entities.VariantenAnzeigeTexte.GetItem(p.AuspraegungID.Value, Mandant.Id);
+                        var variante = p.AuspraegungID.HasValue ? Mandant.MainDevice.Entities.VariantenAnzeigeTexte.GetItem(p.AuspraegungID.Value, Mandant.Id) : null;
                         if (variante != null)
                             dtoPalPos["PAL_POS_VarianteText"] = ConversionHelper.ToString(variante.AuspraegungTextValue);
 
