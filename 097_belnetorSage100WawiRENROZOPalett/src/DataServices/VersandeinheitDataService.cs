@@ -255,9 +255,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                 var response = DataServiceExecuteResponse.SuccessResponse(resultData);
                 var operationStatus = response.Status;
                 var operationMessages = response.Messages;
-                // Status and messages are passed by reference into locals; the response itself is
-                // not reassigned from them.
+                // Status and messages are passed by reference into locals and then copied back
+                // into the response.
                 BuildResultMessages(resultData, false, true, initialInfo, ref operationStatus, ref operationMessages);
+                response.Status = operationStatus;
+                response.Messages = operationMessages;
                 if (errors.Any() || infoMessageList.Any())
                     RepresentationHelper.AppendErrorsToResponse(response, errors, infoMessageList);
                 return response;
