@@ -159,6 +159,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                 var operationStatus = response.Status;
                 var operationMessages = response.Messages;
                 BuildResultMessages(resultData, false, true, initialInfo, ref operationStatus, ref operationMessages);
+                response.Status = operationStatus;
+                response.Messages = operationMessages;
                 if (errors.Any() || infoMessageList.Any())
                     RepresentationHelper.AppendErrorsToResponse(response, errors, infoMessageList);
                 return response;
