@@ -173,10 +173,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 						}
 					}
 					LagerPosition lpos = new LagerPosition();
-					// Merges the reserved storage positions of all references collected so far,
-					// not just those for this storage location. The location quantity therefore
-					// includes references added for earlier locations.
-					palPosRefs.ToList().ForEach(p => { lpos = lpos.Merge(p.ReservedLagerPos); });
+					// Merges the reserved storage positions of the references for this storage
+					// location only.
+					palPosRefs.Where(p => p.PlatzId == lagerpos.PlatzHandle).ToList().ForEach(p => { lpos = lpos.Merge(p.ReservedLagerPos); });
 					lagerpos.MengeBasis = lpos.MengeBasis;
 				}
 				// The line base quantity is rebuilt as the sum of its storage locations.
@@ -570,10 +569,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 				pos.GARRITIXProperties.ObjectValues["belnetorPalettePositionReferencen"] = palPosRefs;
 				PalettePosReferenceCollection palPosRefsDeleted = new PalettePosReferenceCollection();
 				palPosRefsDeleted.IstManuell = Conversion.ToBoolean(pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenManuell"]);
-				foreach (LagerPosition lagerpos in pos.Lagerplatz)
 				{
-					// Not filtered by storage location, so each matching row is added once per
-					// storage location of the line.
+					// Not filtered by storage location; each matching row is added once.
 					foreach (PalettenUI ui in palettenUI.Where(p => p.Deleted || p.Bestand == 0.0M))
 					{
 						PalettePosReference palPosRef = new PalettePosReference(
@@ -646,7 +643,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 		/// <summary>
 		/// Writes the line's active and deleted references into the container. Active rows come
 		/// first and win on a Key clash. It also refreshes the empty flag, the manual flag and the
-		/// info text, counting only rows with a quantity above zero.
+		/// info text, counting only undeleted rows with a quantity above zero.
 		/// </summary>
 		public static void BelegPositionToContainerPosition(Mandant mandant, BelegPosition pos, Renlarex.Core.Data.DataContainer containerPos)
 		{
@@ -663,9 +660,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 					if (!palettenUI.Any(p => p.Key == paletteUIDeleted.Key)) palettenUI.Add(paletteUIDeleted);	
 				}
 				containerPos.SetChild("BelnetorPositionPalettenUI", PalettenUIToPalettenUIDataContainer(mandant, palettenUI));
-				pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenLeer"] = Conversion.ToDBBoolean(!palettenUI.Where(p => p.Menge > 0).Any());
+				pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenLeer"] = Conversion.ToDBBoolean(!palettenUI.Where(p => p.Menge > 0 && !p.Deleted).Any());
 				pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenManuell"] = Conversion.ToDBBoolean(palPosRefs.IstManuell);
-				pos.GARRITIXProperties.StringValues["BelnetorPalettenInfoText"] = String.Format("Anzahl VE: {0}", palettenUI.Where(p => p.Menge > 0).Count());
+				pos.GARRITIXProperties.StringValues["BelnetorPalettenInfoText"] = String.Format("Anzahl VE: {0}", palettenUI.Where(p => p.Menge > 0 && !p.Deleted).Count());
 				if (pos.GARRITIXProperties.ExistParameter("BelnetorPalettenInfoText")) containerPos.Fill("BelnetorPalettenInfoText", pos.GARRITIXProperties.StringValues["BelnetorPalettenInfoText"]);
 				else containerPos.Fill("BelnetorPalettenInfoText", String.Empty);
 				if (pos.GARRITIXProperties.ExistParameter("BelnetorPalettePosReferencenLeer")) containerPos.Fill("BelnetorPalettePosReferencenLeer", RtdConversion.ToBoolean(pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenLeer"]));
