@@ -205,14 +205,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
 
                     // Menge synchronisieren im Lagerplatz?
                     LP.LagerPosition lpos = new LP.LagerPosition();
-                    palPosRefs.ToList().ForEach(p =>
+                    palPosRefs.Where(p => p.PlatzId == lagerpos.PlatzHandle).ToList().ForEach(p =>
                                                 {
                                                     lpos = lpos.Merge(p.ReservedLagerPos);
                                                 });
 
-                    // This overwrites the storage place quantity. With two places, each place
-                    // receives the total of all references collected so far, not only its own
-                    // pallets.
+                    // This overwrites the storage place quantity. Each place receives the total
+                    // of its own references only.
                     lagerpos.MengeBasis = lpos.MengeBasis;
                 }
            
@@ -647,10 +646,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
                 PalettePosReferenceCollection palPosRefsDeleted = new PalettePosReferenceCollection();
                 palPosRefsDeleted.IstManuell = pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenManuell"].ToBoolean();
 
-                // The inner filter does not depend on lagerpos, so each deleted or zero-stock
-                // pallet is added once for every storage place of the line. A line without storage
-                // places records none.
-                foreach (LP.LagerPosition lagerpos in pos.Lagerplatz)
+                // Each deleted or zero-stock pallet is added once, independent of the storage
+                // places of the line.
                 {
                     // A pallet counts as deleted here when it is flagged Deleted or its Bestand is
                     // exactly 0, even if it still has a quantity.
