@@ -49,13 +49,16 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
         //Ladungstraeger und IstInBestand als Definition, dass das Paletten Main DataContainer ist
         if (dcMain.ContainsField("Ladungstraeger") && dcMain.ContainsField("IstInBestand"))
         {
+          bool mainConverted = false;
           try
           {
             var d = new VersandeinheitMainDataContainer(dcMain);
             d.FromDataContainer(manager.Mandant);
-            return ExecuteMainMethod(manager, request.MethodName, request.Data, request.NamedParameters, ref fieldNameError);
+            mainConverted = true;
           }
           catch (Exception ex) { TraceLog.LogException(ex); }
+          if (mainConverted)
+            return ExecuteMainMethod(manager, request.MethodName, request.Data, request.NamedParameters, ref fieldNameError);
         }
 
         // The quantity dialog container is recognised by MengeHandelseinheiten when neither
@@ -63,13 +66,16 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
         // conversion above would be routed here as well.
         if (dcMain.ContainsField("MengeHandelseinheiten") && !dcMain.ContainsField("Ladungstraeger") && !dcMain.ContainsField("IstInBestand"))
         {
+          bool mengenConverted = false;
           try
           {
             var d = new VersandeinheitMengenPositionDataContainer(dcMain);
             d.FromDataContainer(manager.Mandant);
-            return ExecuteMengenMethod(manager, request.MethodName, request.Data, request.NamedParameters, ref fieldNameError);
+            mengenConverted = true;
           }
           catch (Exception ex) { TraceLog.LogException(ex); }
+          if (mengenConverted)
+            return ExecuteMengenMethod(manager, request.MethodName, request.Data, request.NamedParameters, ref fieldNameError);
         }
 
         // Reached when no shape matched or a trial conversion threw. The caller then gets status
@@ -192,7 +198,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
             else
             {
               VersandeinheitMengenPosition selectedMengenPosition = null;
-              if (methodName == "MengeAendernPrepare")
+              if (methodName == "DialogOeffnenPrepare")
               {
                 selectedMengenPosition = PositionContainerToMengenPosition(manager.Mandant, selectedPositionDialOpenPrep);
                 selectedMengenPosition.MengenPositionJson = null;
