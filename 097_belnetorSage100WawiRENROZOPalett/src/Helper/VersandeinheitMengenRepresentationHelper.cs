@@ -347,12 +347,12 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
                     }
                     // Batch text and batch list are hidden unless the line carries batches. They
                     // are shown again as soon as MitChargen is true.
-                    if (!item.MitChargen)
+                    if (item == null || !item.MitChargen)
                     {
                         hiddenFields.Add("ChargenText");
                         hiddenFields.Add("Chargen");
                     }
-                    if (!item.MitSeriennummern)
+                    if (item == null || !item.MitSeriennummern)
                     {
                         hiddenFields.Add("SeriennummernText");
                         hiddenFields.Add("Seriennummern");
@@ -360,7 +360,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
                     // Without a consumer-unit quantity type, all six consumer-unit fields are
                     // hidden together. They describe one conversion, so a single one alone would
                     // be meaningless.
-                    if (!item.MengeartVerbrauchereinheit.HasValue)
+                    if (item == null || !item.MengeartVerbrauchereinheit.HasValue)
                     {
                         hiddenFields.Add("MengeVerbrauchereinheiten");
                         hiddenFields.Add("MengeneinheitVerbrauchereinheiten");
