@@ -720,10 +720,10 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
                 {
                     case ArtikelMengenart.Individuell:
                         // An individual unit has no weight of its own, so base weights are scaled
-                        // by the quantity converted with the supplied factor at 4 decimals.
+                        // by the base quantity.
                         menge = ArtikelMengen.Transform(mengeBasis, mengeBasiseinheitenJeHandelseinheit, false, (short)4, (short)0);
-                        nettogewicht = _nettogewichtBasis * menge;
-                        bruttogewicht = _bruttogewichtBasis * menge;
+                        nettogewicht = _nettogewichtBasis * mengeBasis;
+                        bruttogewicht = _bruttogewichtBasis * mengeBasis;
                         break;
 
                     case ArtikelMengenart.Basis:
