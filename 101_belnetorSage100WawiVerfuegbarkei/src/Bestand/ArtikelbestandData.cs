@@ -273,6 +273,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand
             // Rows are grouped by transport time, so each warehouse lead time yields its own dated
             // stock row.
             sqlAufPos += " group by b.Mandant, b.Artikelnummer, b.AuspraegungID, a.UmrechnungsFaktorLME, ISNULL(lo.USER_VerfuegbarkeitTransportzeit , 0)";
+            sqlAufPos += " order by Datum";
             //Daten holen
             var parameters = new
             {
@@ -293,9 +294,9 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand
                     AuspraegungId = b.AuspraegungId,
                     Datum = b.Datum.Date
                 };
-                // Running total: each row's AvailableBestand adds the sum of the rows already
-                // added. Example: rows of 10 and 5 give 10 and 15.
-                var value = res.Sum(a => a.AvailableBestand);
+                // Running total: each row's AvailableBestand adds the running total of the row
+                // added before it. Example: rows of 10 and 5 give 10 and 15.
+                var value = res.Skip(res.Count - 1).Sum(a => a.AvailableBestand);
                 // LastWirkungBestand is only set once earlier rows already hold positive stock, so
                 // the first row never records it.
                 if (value > 0) bestand.LastWirkungBestand = b.AvailableBestand;
