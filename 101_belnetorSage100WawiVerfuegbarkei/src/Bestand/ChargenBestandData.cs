@@ -65,9 +65,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Bestand
             // batch list stays empty.
             for (int i = cBestand[0].Chargen.Count - 1; i >= 0; i--)
             {
-                // A batch whose quantity has gone to zero or below after reservations is still
-                // copied. A negative quantity raises the remaining amount instead of lowering it.
+                // A batch whose quantity has gone to zero or below after reservations is skipped,
+                // so it neither enters the split nor changes the remaining amount.
                 var c = cBestand[0].Chargen[i];
+                if (c.Menge <= 0)
+                    continue;
                 ChargePositionItem item = new ChargePositionItem
                     {
                         Charge = c.Charge,
