@@ -118,15 +118,15 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
             PpsFaBelegeBedarfVerursacherSet verursacher = PpsData.GetPpsVerursacher(man, belPos.Handle, DispositionBedarfsverursacher.Fertigungsauftrag);
 
             // With no production order causer, the whole open quantity is pushed back as
-            // producible. Afterwards the open quantity less the causer quantities is pushed once
-            // more; that amount equals the full open quantity when the set is empty.
+            // producible. Otherwise the open quantity less the causer quantities is pushed back.
             if ((verursacher == null || (verursacher.Count == 0)))
                cloneOrgBestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, belPos.MengeBestelltOffen(man), belPos.LieferterminLoaded(man));
 
             if (verursacher == null)
                verursacher = new PpsFaBelegeBedarfVerursacherSet();
 
-            cloneOrgBestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, (belPos.MengeBestelltOffen(man) - verursacher.Sum(x => x.MengeBasisValue)), belPos.LieferterminLoaded(man));
+            if (verursacher.Count > 0)
+               cloneOrgBestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, (belPos.MengeBestelltOffen(man) - verursacher.Sum(x => x.MengeBasisValue)), belPos.LieferterminLoaded(man));
          }
          else
          {
@@ -289,7 +289,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
                fa.Sollmenge -= calc.CalculateMenge(menge);
                nVerursacher.Menge -= calc.CalculateMenge(menge);
                nVerursacher.MengeBasis -= menge;
-               bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.Liefertermin);
+               bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.LieferterminLoaded(man));
                menge = 0;
                belPos.UserProperties["USER_Fertigungmenge"].Value = 0;
             }
@@ -301,7 +301,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
                fa.Sollmenge -= verItem.MengeLagerValue;
                nVerursacher.Menge -= verItem.MengeLagerValue;
                nVerursacher.MengeBasis -= verItem.MengeBasisValue;
-               bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, verItem.MengeBasisValue, belPos.Liefertermin);
+               bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, verItem.MengeBasisValue, belPos.LieferterminLoaded(man));
                menge -= verItem.MengeBasisValue;
                belPos.UserProperties["USER_Fertigungmenge"].Value = belPos.UserProperties["USER_Fertigungmenge"].Value.ToDecimal() - verItem.MengeBasisValue;
             }
@@ -312,7 +312,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
 
          //Wenn mehr zugegangen ist, als verarbeitet wurde, muss das auch im Bestand vermerkt werden.
          if (menge > 0)
-            bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.Liefertermin);
+            bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.LieferterminLoaded(man));
       }
 
       /// <summary>
