@@ -228,12 +228,12 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
 
         private void ReduceSicherheitsbestand(Mandant man, BelegStueckliste stck, Beleg beleg)
         {
-            // A component list recurses into its sub-lists and then also handles its own article
-            // below, since there is no else branch.
+            // A component list recurses into its sub-lists and does not handle its own article.
             if (stck.Stuecklistentyp == Stuecklistentyp.Kompontenliste)
             {
                 foreach (var stueckliste in stck.Stuecklisten)
                     ReduceSicherheitsbestand(man, stueckliste, beleg);
+                return;
             }
 
             // Each component's article is loaded afresh within the current transaction, and its
