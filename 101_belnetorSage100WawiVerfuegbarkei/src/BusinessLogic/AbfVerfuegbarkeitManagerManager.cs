@@ -432,7 +432,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
       /// </summary>
       private void InitMengenFormelLaenge(Mandant man, BelegPosition belPos)
       {
-         if (!belPos.HandelsmengeBerechnung.Contains("[#U_Laenge#]")) return;
+         if (!belPos.HandelsmengeBerechnung.Contains("[Laenge]") && !belPos.HandelsmengeBerechnung.Contains("[#U_Laenge#]")) return;
          ArtikelItem artItem = belPos.ArtikelItem(man);
          if (!artItem.UserDefinedFields.Contains("USER_Laenge")) return;
          string[] formelSplit = belPos.HandelsmengeBerechnung.Split(new char[] {']'});
