@@ -36,10 +36,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
         /// </summary>
         internal static string GetStappelKennung(DateTime belegdatum)
         {
-            // The year comes from the date itself, not from the week year, so days around New Year
-            // may pair week 1 or 52/53 with the other calendar year.
+            // The year is the week year, taken from the Thursday of the same week, so days around
+            // New Year pair week 1 or 52/53 with the year that week belongs to.
             int week = Renlarex.Core.Tools.CalendarWeekDIN1355.FromDate(belegdatum).Week;
-            return string.Format("VFB{0}_{1}", belegdatum.Year, week.ToString("00"));
+            int year = belegdatum.AddDays(3 - ((int)belegdatum.DayOfWeek + 6) % 7).Year;
+            return string.Format("VFB{0}_{1}", year, week.ToString("00"));
         }
 
         public void Prepare(Mandant man, BelegPosition belPos)
@@ -101,27 +102,22 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 // Adds this line's base quantity to whatever the batch line already holds, so
                 // several document lines can accumulate on one batch line.
                 dispostapelPosItem.MengeBasis = (dispostapelPosItem.MengeBasis ?? 0) + belPos.BedarfsdeckerMengeBasis();
-                // Reads MengeBasis after it was already increased on the line above, so the demand
-                // figure includes this line's quantity twice. Example: batch holds 10, line needs
-                // 6, MengeBasis becomes 16 and MengeBasisBedarf becomes 22.
-                dispostapelPosItem.MengeBasisBedarf = (dispostapelPosItem.MengeBasis ?? 0) + belPos.BedarfsdeckerMengeBasis();
-                // Menge and MengeBedarf are converted from MengeBasis before the earlier share is
-                // subtracted below, so they hold the gross figure.
+                // On re-preparation of a saved line, the quantity recorded for it earlier is
+                // subtracted from the loaded batch line, so it keeps the net change. Example: batch
+                // holds 10, earlier share 4, new share 6 gives 10 + 6 - 4 = 12.
+                if (existingData != null && dispostapelPosItem.State != EntityDataState.Added)
+                    dispostapelPosItem.MengeBasis = (dispostapelPosItem.MengeBasis ?? 0) - existingData.MengeBasis;
+                dispostapelPosItem.MengeBasisBedarf = (dispostapelPosItem.MengeBasis ?? 0);
+                // Menge and MengeBedarf are converted from the net MengeBasis.
                 dispostapelPosItem.Menge = belPos.GetMengenCalculator().GetMenge((dispostapelPosItem.MengeBasis ?? 0), ArtikelMengenart.BasisEinheit, false);
                 dispostapelPosItem.MengeBedarf = belPos.GetMengenCalculator().GetMenge((dispostapelPosItem.MengeBasis ?? 0), ArtikelMengenart.BasisEinheit, false);
-                // On re-preparation of a saved line, the quantity recorded for it earlier is
-                // subtracted, so the batch line keeps the net change. Example: batch holds 10,
-                // earlier share 4, new share 6 gives 10 + 6 - 4 = 12.
-                if (existingData != null)
-                    dispostapelPosItem.MengeBasis = (dispostapelPosItem.MengeBasis ?? 0) - existingData.MengeBasis;
 
                 dispostapelVerursacher.MengeBasis = belPos.BedarfsdeckerMengeBasis();              
 
                 dispostapelPosItem.CalculateBetrag(man);
 
-                // The reference item stores the batch line total, not only this document line's
-                // share.
-                item.MengeBasis = dispostapelPosItem.MengeBasis.Value  ;
+                // The reference item stores only this document line's share.
+                item.MengeBasis = belPos.BedarfsdeckerMengeBasis();
                 // The delivery date handed back is the batch line's date shifted by the article's
                 // grace days.
                 item.Liefertermin = dispostapelPosItem.LieferterminValue.AddKarenzDays(man, dispostapelPosItem.ArtikelnummerValue, false);
@@ -139,8 +135,8 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
         }
 
         /// <summary>
-        /// Saves the objects prepared by Prepare; each one is written only if it is not yet in the
-        /// database.
+        /// Saves the objects prepared by Prepare; the batch is written only if it is not yet in the
+        /// database, the batch line and its causer link are inserted or updated.
         /// </summary>
         public void Execute(Mandant man, BelegPosition belPos)
         {
@@ -172,11 +168,21 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
 
                 if (GetDispoStapelPositionItem(man, dispostapelPosItem.ID) == null)
                     dispostapelPosItem.Save(EntitySaveOptions.SaveAnyway);
+                else
+                {
+                    dispostapelPosItem.State = EntityDataState.Modified;
+                    dispostapelPosItem.Save(EntitySaveOptions.SaveAnyway);
+                }
 
                 // The existence check is by causing line id, which holds the line handle once the
                 // fill-in above has run.
                 if (GetDispostapelBedarfVerursacherItem(man, dispostapelVerursacher.VerursacherID) == null)
                     dispostapelVerursacher.Save(EntitySaveOptions.SaveAnyway);
+                else
+                {
+                    dispostapelVerursacher.State = EntityDataState.Modified;
+                    dispostapelVerursacher.Save(EntitySaveOptions.SaveAnyway);
+                }
             }
             catch (Exception ex)
             {
@@ -347,9 +353,8 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
             int preisart = 0;
 
 
-            // The price lookup uses the line quantity as it stands at creation, before Prepare
-            // adds the demand.
-            Preise.GetEKEinzelpreis(man, pos.Artikelnummer, pos.AuspraegungIDValue, pos.LieferantValue, pos.MengeValue, ref einzelpreis, ref rabatt, ref preisart);
+            // The price lookup uses the document line's base quantity.
+            Preise.GetEKEinzelpreis(man, pos.Artikelnummer, pos.AuspraegungIDValue, pos.LieferantValue, belPos.BedarfsdeckerMengeBasis(), ref einzelpreis, ref rabatt, ref preisart);
 
             pos.Einzelpreis = einzelpreis;
             pos.Rabatt = rabatt;
