@@ -51,7 +51,8 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 };
                 neu.SetMode(man, Enums.BedarfsdeckerModus.Bestellung);
 
-                if (lkParent == null)
+                var neuePos = lkParent == null;
+                if (neuePos)
                     lkParent = CreateBelegPosition(man, belPos);
                 
                 SetBelegPositionBedarfsdeckerEkPos(belPos, lkParent);
@@ -60,7 +61,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 // previous reference, so re-running Prepare only applies the difference. Example:
                 // purchase line 10, old reference 4, new need 6 gives 10 + 6 - 4 = 12.
                 lkParent.MengeBasis += belPos.BedarfsdeckerMengeBasis();
-                if (bdref != null)
+                if (bdref != null && !neuePos)
                     lkParent.MengeBasis -= bdref.MengeBasis;
 
                 lkParent.RefreshMenge(true);
@@ -75,7 +76,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 if (lkParent.VerursacherCollection == null)
                     lkParent.VerursacherCollection = new BelegPositionVerursacherCollection();
 
-                BelegPositionVerursacherMitUid bpVerursacher = null;
+                BelegPositionVerursacher bpVerursacher = null;
                 // Finds an existing cause entry for this order line so repeated calls update it
                 // instead of adding a duplicate.
                 var vfnd = lkParent.VerursacherCollection.FirstOrDefault(
@@ -84,7 +85,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                         x.VerursacherTyp == DispositionBedarfsverursacher.Artikel);
 
                 if (vfnd != null)
-                    bpVerursacher = new BelegPositionVerursacherMitUid(vfnd);
+                    bpVerursacher = vfnd;
 
                 if (bpVerursacher == null)
                 {
