@@ -42,10 +42,10 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                     // Referenz-ID (SonderbestellungFaStapel)
                     sbFaRefItem = belPos.GetBedarfsDeckerRefItem(true) ?? BedarfsDeckerRefData.GetBedarfsDeckerRefItem(man, belPos, true);
 
-                    if (sbFaRefItem != null && sbFaRefItem.Mode == Enums.BedarfsdeckerModus.DispoStapelEinkauf)
+                    if (sbFaRefItem != null && sbFaRefItem.Mode == Enums.BedarfsdeckerModus.DispoStapelProduktion)
                     {
                         // Reuse the existing batch, line and causer only when the stored reference
-                        // was made in DispoStapelEinkauf mode; otherwise fresh ones are created
+                        // was made in DispoStapelProduktion mode; otherwise fresh ones are created
                         // below.
                         sbFaDispoStapelItem = GetDispoStapelItem(man, belPos);
                         sbFaPosItem = GetDispoStapelPositionItem(man, sbFaRefItem.DispoStapelPosId);
@@ -75,13 +75,12 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
 
                 // Aktuelle Bedarfsmenge der Position setzen
                 sbFaPosItem.Fertigungsmenge   = (sbFaPosItem.Fertigungsmenge ?? 0) + belPos.BedarfsdeckerMengeBasis();
-                // Bedarfsmenge keeps the total including this line, before the earlier reference
-                // quantity is subtracted below.
-                sbFaPosItem.Bedarfsmenge      = sbFaPosItem.Fertigungsmenge;
 
-                // aktuell geprüfte Positionsbedarfsmenge entfernen
-                if (sbFaRefItem != null)
+                // aktuell geprüfte Positionsbedarfsmenge entfernen; a freshly created batch line holds none of it
+                if (sbFaRefItem != null && sbFaPosItem.State != Renlarex.OfficeLine.Data.Entities.EntityDataState.New)
                     sbFaPosItem.Fertigungsmenge = sbFaPosItem.Fertigungsmenge - sbFaRefItem.MengeBasis;
+                // Bedarfsmenge is the net quantity, as Fertigungsmenge.
+                sbFaPosItem.Bedarfsmenge      = sbFaPosItem.Fertigungsmenge;
 
                 // Bedarfserkennung für Position setzen
                 sbFaPosVerursacherItem.MengeBasis = belPos.BedarfsdeckerMengeBasis();
@@ -126,9 +125,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
                 // Objekte speichern
                 if (GetDispoStapelItem(man, belPos) == null) dispoStapel.Save();
                 if (GetDispoStapelPositionItem(man, dispoStapelPos.ID) == null) dispoStapelPos.Save();
+                else { dispoStapelPos.State = Renlarex.OfficeLine.Data.Entities.EntityDataState.Modified; dispoStapelPos.Save(); }
                 // The lookup uses VerursacherID, which after the lines above is never 0 unless
                 // belPos.Handle is 0 too.
                 if (GetDispostapelBedarfVerursacherItem(man, bedarfsDeckerSbFaPosVerursacher.VerursacherID) == null) bedarfsDeckerSbFaPosVerursacher.Save();
+                else { bedarfsDeckerSbFaPosVerursacher.State = Renlarex.OfficeLine.Data.Entities.EntityDataState.Modified; bedarfsDeckerSbFaPosVerursacher.Save(); }
             }
             catch (Exception e)
             {
@@ -281,9 +282,9 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic.BedarfsDecker
             var liefertermin = belPos.BedarfsdeckerLiefertermin();
             // Whatever BedarfsdeckerLiefertermin returns, the line's own Liefertermin always wins.
             if (liefertermin != belPos.Liefertermin) liefertermin = belPos.Liefertermin;
-            // Artikelnummer is assigned only further down, so here it still holds whatever Create
-            // left in it.
-            dispoStapelPos.Endtermin = liefertermin.AddKarenzDays(man, dispoStapelPos.Artikelnummer, true);
+            // Artikelnummer is assigned only further down, so the line's own article number is
+            // used here.
+            dispoStapelPos.Endtermin = liefertermin.AddKarenzDays(man, belPos.Artikelnummer, true);
             dispoStapelPos.Endwoche = dispoStapelPos.EndterminValue.Kalenderwoche();
 
             var wbz = belPos.ArtikelVariant(man).Wiederbeschaffungszeit ?? 0;
