@@ -46,7 +46,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
 			// planned start switches the mode to no check.
 			if (standardPruefDatum.Date.IsValidDate() && standardPruefDatum.Date > beleg.SollStarttermin.Date) _modusPruefungVerfuegbarkeit = Enums.PruefModusVerfuegbarkeitPps.KeinePruefung;
 			// Clears errors from an earlier run before this manager reports new ones.
-			beleg.Errors.Clear();
+			_errors = null;
 		}
 
 		public ApplicationStateInfo Errors
