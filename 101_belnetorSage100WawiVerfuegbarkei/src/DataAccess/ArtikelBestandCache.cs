@@ -22,11 +22,13 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
     public class ArtikelBestandCache
     {
         private readonly Dictionary<string, ArtikelBestandCollection> _artikelBestandCache;
+        private readonly HashSet<string> _preparedKeys;
         private int _ignoreBelIdRefBeleg;
 
         public ArtikelBestandCache()
         {
             _artikelBestandCache = new Dictionary<string, ArtikelBestandCollection>();
+            _preparedKeys = new HashSet<string>();
         }
 
         internal void SetIgnoreBelIdVorbestellBeleg(Mandant man, int ignoreBelIdRefBeleg)
@@ -49,10 +51,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
             // The key omits the variant, so variants of one item and characteristic share a single
             // cache entry.
             var key = string.Format("{0}:{1}", artStructure.ArtikelItem.Artikelnummer, artStructure.AuspraegungId);
-            if (_artikelBestandCache.ContainsKey(key)) return _artikelBestandCache[key];
+            if (_preparedKeys.Contains(key)) return _artikelBestandCache[key];
 
             // LoadCache fills the entry for this key, so the indexer below cannot miss.
             LoadCache(man, artStructure, kunde, belegkennzeichen, checkOcDate, _ignoreBelIdRefBeleg);
+            _preparedKeys.Add(key);
 
             // Producible stock must be computed before the hand-BOM step. That step moves the
             // producible value into the available value.
