@@ -31,11 +31,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
         /// </summary>
         public static IEnumerable<AbfBelegPosition> GetBelegeBeauftragendOffen(Mandant mandant, string artikelnummer, int auspraegungId, int belId)
         {
-            // ROW_NUMBER per order ranks the matching availability rule rows: account first, then
+            // ROW_NUMBER per order line ranks the matching availability rule rows: account first, then
             // customer group, then document type, then lowest priority. Only rank 1 is kept, so
             // the most specific rule decides the priority, and an order with no rule gets 999.
             string sql =
-                @";with cte(LfdNr, Prioritaet, BelID, BelPosID, Liefertermin, Artikelnummer, AuspraegungID) as (select ROW_NUMBER() OVER(PARTITION BY b.BelID
+                @";with cte(LfdNr, Prioritaet, BelID, BelPosID, Liefertermin, Artikelnummer, AuspraegungID) as (select ROW_NUMBER() OVER(PARTITION BY b.BelID, bp.BelPosID
                                 ORDER BY verfk.Kto desc, verfk.Kundengruppe desc, verfk.Kennzeichen desc, verfk.Prioritaet asc) AS LfdNr
    , isnull(verfk.Prioritaet, 999) as Prioritaet, b.BelID, bp.BelPosID, bp.Liefertermin, bp.Artikelnummer, bp.AuspraegungID
        from KHKVKBelege b with (readuncommitted)
