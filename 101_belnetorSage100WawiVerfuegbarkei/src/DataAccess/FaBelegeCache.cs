@@ -25,10 +25,10 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.DataAccess
 
             Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg fertigungsAuftrag = PpsData.GetFabeleg(man, faBelId);
 
-            // Only orders flagged as demand coverers are cached; for any other order this indexer
-            // lookup of a missing key throws KeyNotFoundException.
+            // Only orders flagged as demand coverers are cached; any other order is returned
+            // without being cached.
             if (!ConversionHelper.ToBoolean(fertigungsAuftrag.get_UserDefinedField("USER_IstVerfuegbarkeitBedarfsdecker")))
-                return this[faBelId.ToString()];
+                return fertigungsAuftrag;
 
             Add(faBelId.ToString(), fertigungsAuftrag);
 
