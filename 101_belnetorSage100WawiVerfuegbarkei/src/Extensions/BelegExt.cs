@@ -269,10 +269,12 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
                 return;
 
             StringBuilder sb = new StringBuilder();
+            int hinweisStart = 0;
 
 			if (!string.IsNullOrWhiteSpace(pos.Langtext))
 			{
 				sb.Append(pos.Langtext);
+				hinweisStart = sb.Length;
 				sb.Append(Environment.NewLine);
 				sb.Append(Environment.NewLine);
 			}
@@ -290,7 +292,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Extensions
 
 			// Stores the exact appended hint so ResetPosHinweisText can strip it out of Langtext
 			// later.
-			pos.GARRITIXProperties.StringValues["abaVerfuegbarkeitBelPosHinweistext"] = sb.ToString();
+			pos.GARRITIXProperties.StringValues["abaVerfuegbarkeitBelPosHinweistext"] = sb.ToString(hinweisStart, sb.Length - hinweisStart);
 		}
 
 		public static void ResetPosHinweisText(this BelegPosition pos)
