@@ -63,9 +63,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
 
         public void Execute(int belId)
         {
+            this.Clear();
             var poItems = VerfuegbarkeitProtokollData.Get(this.Mandant, belId, Enums.LieferscheinVerschiebungStatus.Vorbereitet);
             foreach (var poItem in poItems)
-                this.Items.Add(new VerfuegbarkeitBestandItem() { Mandant = poItem.Mandant, Artikelnummer = poItem.Artikelnummer, AuspraegungID = poItem.AuspraegungId, Lieferdatum = poItem.Liefertermin });
+                if (!this.Items.Any(a => a.Artikelnummer == poItem.Artikelnummer && a.AuspraegungID == poItem.AuspraegungId))
+                    this.Items.Add(new VerfuegbarkeitBestandItem() { Mandant = poItem.Mandant, Artikelnummer = poItem.Artikelnummer, AuspraegungID = poItem.AuspraegungId, Lieferdatum = poItem.Liefertermin });
 
             // Nothing was prepared for this order, so there is nothing to apply and no log entry
             // to delete.
@@ -152,7 +154,8 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             List<AbfBelegPosition> abfBelegPosItems = new List<AbfBelegPosition>();
             foreach (var belegPosition in beleg.Positionen.Where(a => a.Positionstyp == Positionstyp.Artikelposition))
             {
-                Items.Add(new VerfuegbarkeitBestandItem { Mandant = Mandant.Id, Artikelnummer = belegPosition.Artikelnummer, AuspraegungID = belegPosition.AuspraegungsHandle, Lieferdatum = belegPosition.Liefertermin });
+                if (!Items.Any(a => a.Artikelnummer == belegPosition.Artikelnummer && a.AuspraegungID == belegPosition.AuspraegungsHandle))
+                    Items.Add(new VerfuegbarkeitBestandItem { Mandant = Mandant.Id, Artikelnummer = belegPosition.Artikelnummer, AuspraegungID = belegPosition.AuspraegungsHandle, Lieferdatum = belegPosition.Liefertermin });
 
                 abfBelegPosItems.Add(new AbfBelegPosition { BelId = belegPosition.BelegHandleNew, BelPosId = belegPosition.HandleNew, Artikelnummer = belegPosition.Artikelnummer, AuspraegungID = belegPosition.AuspraegungsHandle, Liefertermin = belegPosition.Liefertermin });
             }
