@@ -98,6 +98,17 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
                 catch (Exception ex)
                 {
                     TraceLog.LogException(ex);
+
+                    // Queue the variant again so the cleanup by highest ID keeps it for the next run.
+                    VerfuegbarkeitArtikelItem queuedItem = Items.First(a => a.Artikelnummer == key.Artikelnummer && a.AuspraegungID == key.AuspraegungID);
+                    VerfuegbarkeitArtikelData.Save(Mandant, new VerfuegbarkeitArtikelItem
+                    {
+                        Mandant = Mandant.Id,
+                        Artikelnummer = key.Artikelnummer,
+                        AuspraegungID = key.AuspraegungID,
+                        Datum = DateTime.Now,
+                        Herkunft = queuedItem.Herkunft
+                    });
                 }
                 finally
                 {
