@@ -193,18 +193,17 @@ public class GarritixHandlerAbf : IGarritixCallback
             IAbfVerfuegbarkeitManager bestand =
                 ctx.Beleg.GetVerfuegbarkeitManager(ctx.Mandant, (short)ArtikelMengenart.Bestand);
 
-            // Both lookups may return the same manager; preparing only one of them then avoids
-            // running the preparation twice on one instance.
-            if (!ReferenceEquals(termin, bestand))
+            // Both lookups may return the same manager, or (each lookup makes new managers) a second
+            // one of the same kind; preparing only one of them then avoids running the preparation
+            // twice (safety stock is reduced and saved in it).
+            if (termin?.GetType() != bestand?.GetType())
             {
                 if (!PrepareVerfuegbarkeitMgr(termin, ctx))
                     return false;
             }
-            else
-            {
-                if (!PrepareVerfuegbarkeitMgr(bestand, ctx))
-                    return false;
-            }
+
+            if (!PrepareVerfuegbarkeitMgr(bestand, ctx))
+                return false;
 
             // Vor dem Anlegen einmal von Hand den Bedarfsdecker starten, damit die Verfügbarkeiten bis
             // zum AfterSave schon aktualisiert sind.
