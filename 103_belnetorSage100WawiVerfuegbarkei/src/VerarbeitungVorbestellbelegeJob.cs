@@ -31,6 +31,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Jobs
         {
             using (var sem = Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten, SemaphoreLockMode.Write))
             {
+                if (sem.Failed) return;
 
                 try
                 {
