@@ -260,6 +260,6 @@ public static class RessourcenHelper
             return null;
         }
 
-        return kennzeichen.Split([','], StringSplitOptions.RemoveEmptyEntries);
+        return kennzeichen.Split([','], StringSplitOptions.RemoveEmptyEntries).Select(s => s.Trim()).Where(s => s.Length > 0).ToArray();
     }
 }
