@@ -101,7 +101,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
                 artikelnummer = artikelnummer,
                 auspraegungId = auspraegungId,
                 gueltigVon = gueltigVon,
-                gueltigBis = gueltigBis,
+                gueltigBis = gueltigBis.Date,
             });
         }
         #endregion
