@@ -63,7 +63,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
             // A null GueltigBis is likewise replaced by the parameter, so a range with no end
             // passes every end date.
             if (DateTimeHelper.IsValidDate(gueltigBis.Date))
-                sql += " and convert(datetime, convert(varchar(10), isnull(GueltigBis, @gueltigBis), 104), 104) >= @gueltigBis";
+                sql += " and convert(datetime, convert(varchar(10), isnull(GueltigBis, @gueltigBis), 104), 104) >= convert(datetime, convert(varchar(10), @gueltigBis, 104), 104)";
             var items = GenericDeviceDapper.Query<InhaltsstoffLandItem>(mandant.MainDevice,
                                                                         sql,
                                                                         new { Mandant = mandant.Id,
