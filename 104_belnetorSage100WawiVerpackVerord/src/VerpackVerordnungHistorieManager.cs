@@ -438,10 +438,10 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
                 if (gruppenArtikelItem.GueltigBis.HasValue && gruppenArtikelItem.GueltigBis.GetValueOrDefault().Date < recalcItem.ChargeErstellungsdatum.Date)
                     continue;
 
-                // Returning here stops checking the remaining group articles for this raw
-                // material, not just the current one.
+                // Skipping here only passes over the current group article; the remaining group
+                // articles for this raw material are still checked.
                 if (!gruppenArtikelItem.Parent.Inhaltsstoffe.Any())
-                    return;
+                    continue;
 
                 foreach (var inhaltsstoffItem in gruppenArtikelItem.Parent.Inhaltsstoffe)
                 {
