@@ -156,7 +156,7 @@ namespace belnetor.Sage100.Wawi.VerpackVerordnung
                     var item = belegPosition.ArtikelItem(Mandant) ?? throw new OfficeLineException(2520, $"Artikel {belegPosition.Artikelnummer} nicht gefunden.");
                     if (item.UserDefinedFields.Contains("USER_OhneVerpackungStatistikmengen") &&
                         ConversionHelper.ToBoolean(item.UserDefinedFields["USER_OhneVerpackungStatistikmengen"].Value))
-                        return;
+                        continue;
                 }
 
                 // Batch obligation 3 is the case handled per batch. Each batch booked on the
