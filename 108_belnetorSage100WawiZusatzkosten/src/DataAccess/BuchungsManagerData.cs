@@ -40,9 +40,9 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
 				" , zkRB.Belegtyp, zkRB.BelID, zkRB.Belegnummer, zkRB.Belegmatchcode, zkRB.BelegA0Empfaenger" +
 				$" FROM {zuskoTbl}  zkR  WITH (ReadUncommitted)" +
 				$" LEFT JOIN {zuskoBuTbl}  zkRB  WITH (ReadUncommitted)";
-			// This is a LEFT JOIN, but the filter on zkRB.IstStorniert further down is in the
-			// WHERE clause, so items with no posting row get NULL there and are dropped.
-			sql += "    ON zkRB.RueckstellungsOpID = zkR.ID";
+			// This is a LEFT JOIN, and the filter on zkRB.IstStorniert is part of the ON clause,
+			// so items without an active posting row are still returned.
+			sql += "    ON zkRB.RueckstellungsOpID = zkR.ID AND zkRB.IstStorniert = 0";
 
 			sql += " WHERE zkR.Mandant = @Mandant AND zkR.Kreditor = @Kreditor";
 			if (!auchAusgebuchte) sql += " AND zkR.IstAusgebucht = 0";
@@ -66,7 +66,6 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
 					sql += " AND zkRB.BuchungserfassungTan = @BuchungserfassungTan";
 				}
 			}
-			sql += " AND zkRB.IstStorniert = 0";
 
 			// Callers rely on this order. ReadKreditorRueckstellungenOpMitBuchungen detects a new
 			// item only when the ID changes between consecutive rows.
