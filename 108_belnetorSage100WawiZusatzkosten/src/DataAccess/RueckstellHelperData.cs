@@ -27,7 +27,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
         {
             string sqlSelect = "SELECT TOP (1) Sitzung"
                 + " FROM ELBELORBuchungserfassungSitzungen WITH(Readuncommitted)"
-                + " WHERE Mandant = @Mandant AND Typ = @Typ AND Periode = @Periode AND Benutzer = @Benutzer AND Bezeichnung = @Bezeichnung AND Buchungsdatum >= @Buchungsdatum"
+                + " WHERE Mandant = @Mandant AND Typ = @Typ AND Periode = @Periode AND Benutzer = @Benutzer AND Bezeichnung = @Bezeichnung AND Buchungsdatum >= @Buchungsdatum AND Buchungsdatum < DATEADD(day, 1, @Buchungsdatum)"
                 + " ORDER BY Datum DESC";
 
             var parameters = new
