@@ -11,7 +11,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess;
 
 public static class ZusatzkostenBereichItemData
 {
-	private static readonly string InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenBereichItem(), Table);
+	private static readonly string InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenBereichItem(), Table, null, "ID");
 
 	private static readonly string SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenBereichItem(), Table, Clause);
 
