@@ -14,7 +14,7 @@ public static class ZusatzkostenBereicheVersandartenItemData
 	/// for every call. Table and Clause are constants, so they are set before these fields are
 	/// initialized.
 	/// </summary>
-	private static readonly string InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenBereicheVersandartenItem(), Table);
+	private static readonly string InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenBereicheVersandartenItem(), Table, null, "ID");
 
 	private static readonly string SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenBereicheVersandartenItem(), Table, Clause);
 
