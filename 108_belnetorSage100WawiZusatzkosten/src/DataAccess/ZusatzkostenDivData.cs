@@ -446,12 +446,18 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
 				+ @" ON zkKreditorZonenPlz.ZonenID = zkKreditorZonen.ID";
 			// A price list counts only if it is valid on the delivery date or has no GueltigVon.
 			// Per zone and group, only the list with the latest GueltigVon up to that date is
-			// kept. A NULL GueltigVon never equals the MAX, so it only passes while no dated list
+			// kept. A list with a NULL GueltigVon only passes while no dated list up to that date
 			// exists for that zone and group.
 			cmdText += @" WHERE zkKreditorZonen.Mandant = @Mandant"
 				+ @" AND ((zkKreditorZonen.Kreditor = @Kreditor) OR (zkKreditorZonen.Kreditor = '*'))"
 				+ @" AND ((zkKreditorZonenPreislisten.GueltigVon <= @Liefertermin) OR (zkKreditorZonenPreislisten.GueltigVon IS NULL))"
-				+ @" AND (zkKreditorZonenPreislisten.GueltigVon = "
+				+ @" AND ((zkKreditorZonenPreislisten.GueltigVon IS NULL AND NOT EXISTS (SELECT 1"
+				+ @" FROM abaZusatzkostenKreditorZonenPreislisten zkKreditorZonenPreislisten3 " + WawiTools.GetWithHint(WawiTools.HintType.ReadUncommitted) + @" "
+				+ @" WHERE zkKreditorZonenPreislisten3.Mandant = zkKreditorZonenPreislisten.Mandant"
+				+ @" AND zkKreditorZonenPreislisten3.ZonenID = zkKreditorZonenPreislisten.ZonenID"
+				+ @" AND zkKreditorZonenPreislisten3.Gruppe = zkKreditorZonenPreislisten.Gruppe"
+				+ @" AND zkKreditorZonenPreislisten3.GueltigVon <= @Liefertermin))"
+				+ @" OR zkKreditorZonenPreislisten.GueltigVon = "
 				+ @" (SELECT MAX(zkKreditorZonenPreislisten2.GueltigVon) "
 				+ @" FROM abaZusatzkostenKreditorZonenPreislisten zkKreditorZonenPreislisten2 " + WawiTools.GetWithHint(WawiTools.HintType.ReadUncommitted) + @" "
 				+ @" WHERE zkKreditorZonenPreislisten2.Mandant = zkKreditorZonenPreislisten.Mandant"
