@@ -31,7 +31,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
         /// with rows for the exact supplier.
         /// </summary>
         private const string ClauseAndKreditor = " AND ((Kreditor = @Kreditor) OR (Kreditor = '*'))";
-        private const string ClauseAndArtikelnummer = " AND ((zkKontoArtikel.Artikelnummer = @Artikelnummer) OR (zkKontoArtikel.Artikelnummer = '*'))";
+        private const string ClauseAndArtikelnummer = " AND ((Artikelnummer = @Artikelnummer) OR (Artikelnummer = '*'))";
         private static readonly String SelectStatementKontoArtikelList = SqlBuilder.GetSqlSelectString(new ZusatzkostenKontoArtikelItem(), Table, ClauseKontoArtikelList);
         private static readonly String UpdateStatement = SqlBuilder.GetSqlUpdateString(new ZusatzkostenKontoArtikelItem(), Table, Clause, "ID", false);
         private static readonly String DeleteStatement = "DELETE FROM " + Table + " WHERE ID = @ID";
