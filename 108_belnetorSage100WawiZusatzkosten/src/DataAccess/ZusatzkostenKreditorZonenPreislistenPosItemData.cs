@@ -147,14 +147,14 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
 		{
 			try
 			{
-				// Copies every tier of the source price list and puts only the new price list ID
-				// on the copies. Rows already on the target are kept, so running it twice
-				// duplicates the tiers.
+				// Copies every tier of the source price list and puts the new price list ID and
+				// the passed client on the copies, as on the new price list. Rows already on the
+				// target are kept, so running it twice duplicates the tiers.
 				const string sql = @" INSERT INTO abaZusatzkostenKreditorZonenPreislistenPos (
 									  PreislistenID, Mandant, 
 									  Kostenart, AbMenge, Einzelpreis
 									  )
-							  SELECT  @IdNeu AS PreislistenID, Mandant, 
+							  SELECT  @IdNeu AS PreislistenID, @Mandant AS Mandant, 
 									  Kostenart, AbMenge, Einzelpreis
 									  FROM abaZusatzkostenKreditorZonenPreislistenPos
 									  WHERE PreislistenID = @PreislistenID";
@@ -162,7 +162,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
 				var param = new
 				{
 					PreislistenID = preislistenIdSource,
-					IdNeu = preislistenIdNew
+					IdNeu = preislistenIdNew,
+					Mandant = man.Id
 				};
 
 				man.MainDevice.Execute(sql, param);
