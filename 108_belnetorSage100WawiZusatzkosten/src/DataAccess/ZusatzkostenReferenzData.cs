@@ -76,19 +76,14 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
                     if (string.IsNullOrWhiteSpace(zkDataItem.ReferenzTyp) || !zkDataItem.ReferenzBelID.HasValue || zkDataItem.ReferenzBelID.Value == 0)
                         continue;
 
-                    // The key is made from the type, document ID and line ID of the row's own
-                    // reference. What gets stored is the target built from the row's document, so
-                    // the key checked here and the item added can describe different references.
-                    var referenzKey =
-                        ZusatzkostenReferenz.GetReferenzKey(zkDataItem.ReferenzTyp, zkDataItem.ReferenzBelID.GetValueOrDefault(),
-                                                    zkDataItem.ReferenzBelPosID.GetValueOrDefault());
-                    // Only the first row per key creates an entry, so the order sorted above
+                    // The check uses the type, document ID and line ID of the target built from
+                    // the row's document, so the reference checked here matches the item added.
+                    var zr = new ZusatzkostenReferenz();
+                    ReadZusatzkostenReferenzZiel(zr, zkDataItem, tblErfassungsart, belId, belPosId);
+                    // Only the first row per target creates an entry, so the order sorted above
                     // decides which row fills each entry.
-                    if (!zusatzkostenReferenzen.Contains(referenzKey))
+                    if (!zusatzkostenReferenzen.Contains(zr.ReferenzTyp, zr.ReferenzBelId, zr.ReferenzBelPosId))
                     {
-                        var zr = new ZusatzkostenReferenz();
-                        ReadZusatzkostenReferenzZiel(zr, zkDataItem, tblErfassungsart, belId, belPosId);
-
                         zusatzkostenReferenzen.Add(zr);
                     }
                 }
