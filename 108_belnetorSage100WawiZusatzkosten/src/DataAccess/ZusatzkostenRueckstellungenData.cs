@@ -247,7 +247,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
         {
             string tableName = GetTableName(istBuchungserfassung);
 
-            string sql = $"SELECT RueckstellungsOP FROM {tableName} WHERE Mandant = @Mandant AND Kreditor = @Kreditor AND RueckstellungsOP = @RueckstellungsOP";
+            string sql = $"SELECT ID FROM {tableName} WHERE Mandant = @Mandant AND Kreditor = @Kreditor AND RueckstellungsOP = @RueckstellungsOP";
             if (!auchAusgebuchte) sql += " AND IstAusgebucht = 0";
 
             var args = new
