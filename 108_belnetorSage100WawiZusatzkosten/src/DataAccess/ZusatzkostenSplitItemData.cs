@@ -56,7 +56,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
         // Arvchiv will always have AenderungsNr:
         private const string IgnorePropertiesArchiv = nameof(Entities.BelegeZusatzkostenSplitDataItem.ReferenzTyp) + "," +
                    nameof(Entities.BelegeZusatzkostenSplitDataItem.ReferenzBelID) + "," +
-                   nameof(Entities.BelegeZusatzkostenSplitDataItem.ReferenzBelPosID) + "'";
+                   nameof(Entities.BelegeZusatzkostenSplitDataItem.ReferenzBelPosID);
 
         /// <summary>
         /// Picks one of four tables. Any Erfassungsart other than EKFaktura counts as sales, and
