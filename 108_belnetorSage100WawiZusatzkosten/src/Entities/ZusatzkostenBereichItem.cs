@@ -158,7 +158,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
             _aktiv = true;
         }
 
-        public string ToString()
+        public override string ToString()
         {
             return string.Format("ID: '{0}; 'Bereich: '{1}' ({2}); Aktiv: '{3}'",
                 _id, _bereich, _bezeichnung, _aktiv);
