@@ -124,7 +124,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
             _versandart = "*";
         }
 
-        public string ToString()
+        public override string ToString()
         {
             return string.Format("ID: '{0}; ZkBereichId: '{1}'; 'Versandart: '{2}'",
                                  _id, _zusatzkostenBereichId, _versandart);
