@@ -1045,10 +1045,10 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
         }
 
         /// <summary>
-        /// Declared without override, so this text is used only through a ZusatzkostenItem-typed
-        /// reference. Calls through object get the default text.
+        /// Overrides object.ToString, so this text is used for every reference to the item,
+        /// including calls through object.
         /// </summary>
-        public string ToString()
+        public override string ToString()
         {
             return string.Format(@"Kostenart: '{0}' ({1}); GesamtBetragEw: '{2}'; UmlageBasis: '{3}'; Split-Anz.: '{4}'; Betrag: '{5}'; Prozentsatz: '{6}'; Preiseinheit: '{7}'; MitRav: '{8}'; Umlageverfahren: '{9}'; Preisfindung: '{10}'; Zuordnungsart: '{11}'; RE-Kostenart: '{12}'; Prio '{13}'; MindestgewichtVE: '{14}'",
                 _zusatzkostenArt?.Kostenart, 
