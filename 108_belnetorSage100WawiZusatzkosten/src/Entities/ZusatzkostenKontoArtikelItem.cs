@@ -206,7 +206,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
             _aktiv = true;
             _kreditor = "*";
         }
-        public string ToString()
+        public override string ToString()
         {
             // Betrag and Prozentsatz are formatted with the current culture.
             return string.Format("ID: '{0}; ZKKtoID: '{1}'; 'Artikelnummer: '{2}'; 'Kostenart: '{3}'", _id, _zusatzkostenKontoId, _artikelnummer, _kostenart)
