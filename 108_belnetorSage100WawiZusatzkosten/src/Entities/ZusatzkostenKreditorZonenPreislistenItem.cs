@@ -159,7 +159,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
             // The default unit of 1 yields a Preisquotient of 1.
             _preiseinheit = 1;
         }
-        public string ToString()
+        public override string ToString()
         {
             // GueltigVon is formatted with the current culture.
             return string.Format("ID: '{0}' ({1}); ZonenId: '{2}'; Gruppe: '{3}'; GueltigVon: '{4}'; Preiseinheit: '{5}'", _id, _bezeichnung, _zonenId, _gruppe, _gueltigVon, _preiseinheit);
