@@ -136,7 +136,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
             if (disposing)
             {
                 //dispose managed state (managed objects).
-                this.Items.Clear();
+                this.Clear();
             }
             _disposed = true;
         }
