@@ -207,7 +207,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
 			if (disposing)
 			{
 				//Objekt-Liste leeren
-				this.Items.Clear();
+				this.Clear();
 			}
 			//"managed" Ressourcen freigegeben
 			_disposed = true;
