@@ -174,7 +174,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
 			if (disposing)
 			{
 				//Liste leeren
-				Items.Clear();
+				Clear();
 			}
 			//"managed" Ressourcen freigegeben
 			_disposed = true;
