@@ -329,7 +329,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
         /// Gibt das <see cref="ZusatzkostenRueckstellungenItem"/> als Zeichenkette zurück
         /// </summary>
         /// <returns></returns>
-        public string ToString()
+        public override string ToString()
         {
             // Example: "ID: '5'; Kreditor: 'K1' (OP7); SRueckstellungsbetrag: '100.00';
             // SAufloesungsbetrag: '0'; IstAusgebucht: 'False'".
