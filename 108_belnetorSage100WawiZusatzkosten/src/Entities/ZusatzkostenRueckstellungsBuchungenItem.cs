@@ -612,10 +612,9 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
 		/// <summary>
 		/// Stringüberschreibung für BugOffline
 		/// </summary>
-		public new string ToString()
+		public override string ToString()
 		{
-			// Declared with new rather than override, so calls through object or string formatting
-			// still use the default ToString.
+			// Declared as override, so calls through object or string formatting use this text.
 			return
 				$"ID: '{this._id}'; Buchungsbetrag: '{this._buchungsbetrag}'; Kreditor: '{this._kreditor}'; RueckstellungsOpId: '{this._rueckstellungsOpId}'; Konto: '{this._konto}'; Gegenkonto: '{this._gegenkonto}'" +
 				$"; FibuTan: '{this._fibuTan}'; IstRueckstellung: '{this._istRueckstellung}'; IstAufloesung: '{this._istAufloesung}'; Belegnummer: '{this._belegnummer}'";
