@@ -1828,6 +1828,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
 
                     if (this._belegSemaphoreCollection != null)
                     {
+                        foreach (var s in this._belegSemaphoreCollection) s.Release();
                         this._belegSemaphoreCollection.Clear();
                         this._belegSemaphoreCollection.Dispose();
                         this._belegSemaphoreCollection = null;
