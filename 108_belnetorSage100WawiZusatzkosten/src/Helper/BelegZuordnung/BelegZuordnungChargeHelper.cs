@@ -526,6 +526,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
             if (dgArtikel != null)
             {
                 result.Matchcode = dgArtikel.Matchcode;
+                result.Bezeichnung1 = dgArtikel.Bezeichnung1;
                 result.Bezeichnung2 = dgArtikel.Bezeichnung2;
             }
 
