@@ -43,6 +43,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
         private IList<ZusatzkostenRueckstellungsBuchungenItem> _zkRueckstellungenStorniert = new List<ZusatzkostenRueckstellungsBuchungenItem>();
         private IList<ZusatzkostenRueckstellungenItem> _zkRueckstellungenOpReverse = new List<ZusatzkostenRueckstellungenItem>();
         private IList<ZusatzkostenRueckstellungsBuchungenItem> _zkRueckstellungenReverse = new List<ZusatzkostenRueckstellungsBuchungenItem>();
+        // postings of each cancelled/reverse OP
+        private IDictionary<ZusatzkostenRueckstellungenItem, IList<ZusatzkostenRueckstellungsBuchungenItem>> _zkRueckstellungenJeOpReverse = new Dictionary<ZusatzkostenRueckstellungenItem, IList<ZusatzkostenRueckstellungsBuchungenItem>>();
 
         // transactions for fibu
         private IList<Transaktion> _fibuAusbuchungenTransactions = new List<Transaktion>();
@@ -615,6 +617,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 if (ZkRueckstellungenStorniert.Count > 0) ZkRueckstellungenStorniert.Clear();
                 if (ZkRueckstellungenOpReverse.Count > 0) ZkRueckstellungenOpReverse.Clear();
                 if (ZkRueckstellungenReverse.Count > 0) ZkRueckstellungenReverse.Clear();
+                _zkRueckstellungenJeOpReverse.Clear();
                 // Only OPs whose entry Tan equals the reversed Tan are copied. The reversal uses
                 // its own newly drawn entry ID, so its rows stay apart from those of the original
                 // entry.
@@ -1378,6 +1381,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 // Each reversed OP yields two rows: a cancelled copy of the original, and a new
                 // reverse OP that carries tan2 and the new entry ID.
                 ZkRueckstellungenOpStorniert.Add(zkRueckstellungenOpStorniert);
+                IList<ZusatzkostenRueckstellungsBuchungenItem> buchungenStorniert = new List<ZusatzkostenRueckstellungsBuchungenItem>();
+                _zkRueckstellungenJeOpReverse[zkRueckstellungenOpStorniert] = buchungenStorniert;
 
                 // 2. neu (reverse)
                 TZusatzkostenRueckstellungenItem zkRueckstellungenOpReverse = new TZusatzkostenRueckstellungenItem();
@@ -1391,6 +1396,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 zkRueckstellungenOpReverse.ZusatzkostenErfassungId = buchungsErfassungsIdReverse;
 
                 ZkRueckstellungenOpReverse.Add(zkRueckstellungenOpReverse);
+                IList<ZusatzkostenRueckstellungsBuchungenItem> buchungenReverse = new List<ZusatzkostenRueckstellungsBuchungenItem>();
+                _zkRueckstellungenJeOpReverse[zkRueckstellungenOpReverse] = buchungenReverse;
 
                 // Only postings whose FibuTan equals the reversed Tan are moved. Postings from
                 // other ledger transactions on the same OP stay untouched.
@@ -1450,6 +1457,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                     // liste der stornierte und der reverse
                     ZkRueckstellungenStorniert.Add(zkRueckstellungsBuchungenStoniert);
                     ZkRueckstellungenReverse.Add(zkRueckstellungsBuchungenReverse);
+                    buchungenStorniert.Add(zkRueckstellungsBuchungenStoniert);
+                    buchungenReverse.Add(zkRueckstellungsBuchungenReverse);
                 }
             }
             catch (Exception ex)
@@ -1519,6 +1528,8 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
             try
             {
                 TZusatzkostenRueckstellungenItem zkRueckstellungenOpItemAdd = zkRueckstellungenOpItem as TZusatzkostenRueckstellungenItem;
+                IList<ZusatzkostenRueckstellungsBuchungenItem> opBuchungen;
+                _zkRueckstellungenJeOpReverse.TryGetValue(zkRueckstellungenOpItem, out opBuchungen);
                 // Two-step save: the plain copy, with Id set to RueckstellungsId, writes the OP
                 // itself and receives its final id, which the entry row then stores. An id that
                 // already existed stays the same.
@@ -1535,10 +1546,10 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 ZusatzkostenRueckstellungenData.Save(Mandant, zkRueckstellungenOpItemAdd, true);
 
                 IList<ZusatzkostenRueckstellungsBuchungenItem> list = null;
-                // The postings to save are chosen by whether this OP came from the cancelled list
-                // or the reverse list. An OP found in neither saves only itself.
-                if (ZkRueckstellungenOpStorniert.Contains(zkRueckstellungenOpItem)) list = ZkRueckstellungenStorniert;
-                else if (ZkRueckstellungenOpReverse.Contains(zkRueckstellungenOpItem)) list = ZkRueckstellungenReverse;
+                // The postings to save are those recorded for this OP when it was added to the
+                // cancelled list or the reverse list. An OP found in neither saves only itself.
+                if (ZkRueckstellungenOpStorniert.Contains(zkRueckstellungenOpItem)) list = opBuchungen;
+                else if (ZkRueckstellungenOpReverse.Contains(zkRueckstellungenOpItem)) list = opBuchungen;
 
                 if (list == null) return;
 
