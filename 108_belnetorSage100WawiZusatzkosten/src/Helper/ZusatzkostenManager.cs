@@ -699,14 +699,18 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                                     preiseinheit = zkZonenPreisliste.Preiseinheit;
                                 }
 
-                                zkItem.Betrag = ekPreisEw;
-                                zkItem.Prozentsatz = 0;
-                                zkItem.Preiseinheit = preiseinheit;
+                                if (!zkItem.IstEinzelpreisManuell)
+                                {
+                                    zkItem.Betrag = ekPreisEw;
+                                    zkItem.Prozentsatz = 0;
+                                    zkItem.Preiseinheit = preiseinheit;
+                                }
                             }
 
                             // More than one price list with positions for this cost type raises an
                             // OfficeLineException that names every price list. By this point the
-                            // loop has already written the last list's price into zkItem.
+                            // loop has already written the last list's price into zkItem, unless
+                            // its unit price stays manual.
                             if (zkZonenPreislistenFoundCount > 1)
                             {
                                 string belegPreislisteBeschreibung = "";
