@@ -145,9 +145,9 @@ namespace belnetor.Shared.Data
         var sql = item.GetSqlUpsertString("ELBELORChargen", GetClauseElbelorChargen(conn, trans, item.Artikel, item.Charge), null, props, false);
         AddMissingDetails(item);
 
-        // isInsert is actually true when the batch already existed. It must be read before
+        // isInsert is true when the batch did not exist yet. It must be read before
         // Execute, because afterwards the row always exists.
-        var isInsert = ChargeExists(conn, trans, item.Mandant, item.Artikel, item.AuspraegungId, item.Charge);
+        var isInsert = !ChargeExists(conn, trans, item.Mandant, item.Artikel, item.AuspraegungId, item.Charge);
 
         conn.Execute(sql, item.GetDynamicParameters(), trans);
 

@@ -29,8 +29,11 @@ namespace RenrozoChargen.Tests
                 c.Verfallsdatum = new DateTime(2027, 1, 31);
                 Assert.True(ChargeHelper.Save(man, c, true, new ApplicationStateInfo(), out _));
                 Assert.Equal(new DateTime(2027, 1, 31), man.Scalar<DateTime>("SELECT Verfallsdatum FROM ELBELORChargen WHERE Artikel = 'K-100' AND Charge = 'C1'"));
-                // the batch's first analysis: K-100's two active characteristics
-                Assert.Equal(2, man.Scalar<int>("SELECT COUNT(*) FROM dalnoViaAnalysen WHERE Charge = 'C1' AND AnalysenID IN (1, 2)"));
+                // an existing batch gets no first analysis again; a new batch gets K-100's two active characteristics
+                Assert.Equal(0, man.Scalar<int>("SELECT COUNT(*) FROM dalnoViaAnalysen WHERE Charge = 'C1' AND AnalysenID IN (1, 2)"));
+                c.Charge = "C8";
+                Assert.True(ChargeHelper.Save(man, c, true, new ApplicationStateInfo(), out _));
+                Assert.Equal(2, man.Scalar<int>("SELECT COUNT(*) FROM dalnoViaAnalysen WHERE Charge = 'C8' AND AnalysenID IN (1, 2)"));
                 // an unknown batch gives no container
                 Assert.Null(ChargeHelper.GetChargeMainContainer(man, "K-100", 0, "C9", false));
             }
