@@ -162,6 +162,9 @@ namespace belnetor.Shared.Data
                 conn.Token = "Connection";
 
             AttachConnection(this, conn);
+            if (!DataConnections.TryGetValue(conn.Name.ToLower(), out DataConnection registered)
+                || !ReferenceEquals(registered, conn))
+                return;
             DataConnectionProvider.Save(conn);
             logger.Info($"Connection {conn.Name} added.");
         }
