@@ -33,7 +33,7 @@ namespace belnetor.Shared.Data
             MandantPropertyItem item;
             if (_cache.TryGetValue(key, out item))
             {
-                return item.Wert;
+                return item.Wert ?? defaultValue;
             }
 
             var value = MandantPropertyData.Get(conn, manId, propertyId, jahr, partnerId, transaction);
