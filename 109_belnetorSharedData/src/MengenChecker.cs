@@ -178,9 +178,9 @@ namespace belnetor.Shared.Data
             if (mengenart == ColliMengeArt || (int)ColliMengeArt == -1) return 1;
 
             var basisMenge = GetMengeBasis(menge, mengenart);
-            // Rounded to the carton-unit decimals first, then rounded up: with 24 base units per
-            // carton, 50 base units give 2.08 and therefore 3 cartons.
-            return (int)Math.Ceiling(GetMenge(basisMenge, ColliMengeArt));
+            // Rounded up to the carton-unit decimals first, then to a whole carton: with 24 base
+            // units per carton, 50 base units give 2.09 and therefore 3 cartons.
+            return (int)Math.Ceiling(GetMenge(basisMenge, ColliMengeArt, true));
         }
     }
 }
