@@ -155,14 +155,14 @@ namespace belnetor.Shared.Data
 
       foreach (var item in items)
       {
-        // Despite its name, isInsert is true when the row already existed before the upsert. It
+        // isInsert is true when the row did not exist before the upsert. It
         // must be read before Execute, because afterwards the row always exists.
         var sql = item.GetSqlUpsertString("abaSeriennummern", GetClauseabaSeriennummern(item.Seriennummer), null, ReadonlyProperties, false);
         AddMissingDetails(item);
-        var isInsert = SeriennummerExists(conn, trans, item.Mandant, item.Artikelnummer, item.AuspraegungId, item.Seriennummer);
+        var isInsert = !SeriennummerExists(conn, trans, item.Mandant, item.Artikelnummer, item.AuspraegungId, item.Seriennummer);
         conn.Execute(sql, item.GetDynamicParameters(), trans);
 
-        // Tracking is only written for rows that existed beforehand. The tracking method also
+        // Tracking is only written for rows newly created by the upsert. The tracking method also
         // skips when an entry with the same status is already there.
         if (isInsert)
         {
