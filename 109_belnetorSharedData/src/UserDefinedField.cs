@@ -115,8 +115,15 @@ namespace belnetor.Shared.Data
                 // type.
                 throw new InvalidCastException("UserDefinedField " + Field + " requested type " + typeof(T).ToString());
             }
-            // Any other T the value is not already boxed as returns default(T), such as 0, rather
-            // than null.
+            // Any other T the value is not already boxed as is converted when possible; if that
+            // fails it returns default(T), such as 0, rather than null.
+            try
+            {
+                return (T)Convert.ChangeType(this.Value, typeof(T));
+            }
+            catch (Exception)
+            {
+            }
             return default(T);
         }
 
@@ -206,16 +213,15 @@ namespace belnetor.Shared.Data
                 if ((this.Value == null || this.Value is DBNull) && (prop.Value == null || prop.Value is DBNull))
                     // Good
                     return true;
+                // If both types are text, and we select ignore nulls and whitespace as identical, then just compare the strings
+                if (prop.Type == UserDefinedFieldTypEnum.Text && ignoreEmptyStrings)
+                    return string.Equals(this.Value?.ToString() ?? string.Empty, prop.Value?.ToString() ?? string.Empty);
                 // If either side is null, they are not identical
                 if ((this.Value == null || this.Value is DBNull) && !(prop.Value == null || prop.Value is DBNull))
                     return false;
                 // if the other is null, not identical
                 if (!(this.Value == null || this.Value is DBNull) && (prop.Value == null || prop.Value is DBNull))
                     return false;
-
-                // If both types are text, and we select ignore nulls and whitespace as identical, then just compare the strings
-                if (prop.Type == UserDefinedFieldTypEnum.Text && ignoreEmptyStrings)
-                    return string.Equals(this.Value?.ToString() ?? string.Empty, prop.Value?.ToString() ?? string.Empty);
                 if (prop.Type == UserDefinedFieldTypEnum.Date && ignoreDateTimeTicks)
                 {
                     // Both sides round-trip through text, so sub-second parts drop out: 10:00:00.1
