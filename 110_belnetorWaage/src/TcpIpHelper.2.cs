@@ -53,8 +53,11 @@ public class TcpIpHelper
                 StringBuilder message = new StringBuilder();
 
                 // Wait for data to be available
+                var waitWatch = System.Diagnostics.Stopwatch.StartNew();
                 while (!stream.DataAvailable)
                 {
+                    if (waitWatch.ElapsedMilliseconds >= timeout)
+                        throw new TimeoutException("Timeout.");
                     await Task.Delay(100);
                 }
 
