@@ -106,6 +106,8 @@ public class Waage
             return retVal;
         retVal.GewichtLesenReply.ReferenzGewicht = referenceItem.GewichtLesenReply.ReferenzGewicht;
         retVal.GewichtLesenReply.ReferenzGewichtId = referenzGewichtId;
+        if (retVal.GewichtLesenReply.ReferenzGewicht == decimal.Zero)
+            return WaageReply.FromException(new DivideByZeroException());
         // Piece count from net weight, e.g. 5.00 / 0.25 = 20; it is a decimal, so it can have a
         // fraction.
         retVal.GewichtLesenReply.Anzahl = retVal.GewichtLesenReply.Nettogewicht / retVal.GewichtLesenReply.ReferenzGewicht;
@@ -134,7 +136,9 @@ public class Waage
             if (referenceItem == null)
                 throw new ArgumentException(string.Format(Resource1.ErrProtokollRecordNotFound, protokollId));
 
-            Tara(referenceItem.GewichtLesenReply.Bruttogewicht);
+            WaageReply taraReply = Tara(referenceItem.GewichtLesenReply.Bruttogewicht);
+            if (taraReply.MessageType == MessageType.Error)
+                return taraReply;
         }
 
         WaageReply? retVal = _commProvider.Wiegen();
@@ -156,6 +160,11 @@ public class Waage
                 retVal = _commProvider.Wiegen();
                 if (retVal.MessageType == MessageType.Error)
                     return (retVal);
+                if (bruttogewicht != decimal.Zero)
+                {
+                    // Example: reference gross 12.0, new gross 9.5, so net = 2.5.
+                    retVal.GewichtLesenReply.Nettogewicht = bruttogewicht - retVal.GewichtLesenReply.Bruttogewicht;
+                }
                 ProtokollItem protItem2 = GewichtReplyToProtokollItem(retVal.GewichtLesenReply);
                 protItem2.ReferenceId = protokollId;
                 protItem2.DruckEtikett = mitDruck;
@@ -165,12 +174,8 @@ public class Waage
                 protItem2.MdeBelPosId = mdeBelPosId;
                 protItem2.Response = retVal.Reply.ToString();
                 _logger.Log(protItem2);
-                if (bruttogewicht != decimal.Zero)
-                {
-                    // Example: reference gross 12.0, new gross 9.5, so net = 2.5. This item is
-                    // logged before net is changed, and ProtokollId is not set on the reply.
-                    retVal.GewichtLesenReply.Nettogewicht = bruttogewicht - retVal.GewichtLesenReply.Bruttogewicht;
-                }
+                retVal.GewichtLesenReply.ProtokollId = protItem2.ProtokollId;
+                retVal.GewichtLesenReply.WaageId = WaageId;
                 return (retVal);
             }
         }
@@ -198,6 +203,8 @@ public class Waage
     public WaageReply Zuwiegen(bool mitDruck, int protokollId, string memo, string machineId, long mdeBelId, int mdeBelPosId)
     {
         WaageReply? retVal = Wiegen(mitDruck, protokollId, memo, machineId, mdeBelId, mdeBelPosId);
+        if (retVal.MessageType == MessageType.Error)
+            return retVal;
         // Tares on the new gross weight so the next weighing measures only what is added.
         Tara(retVal.GewichtLesenReply.Bruttogewicht);
         return retVal;
