@@ -27,25 +27,34 @@ public class WaageProviderFactory
             connClosed = true;
         }
 
-        using (IDataReader reader = cmd.ExecuteReader())
+        try
         {
-            while (reader.Read())
+            List<int> waageIds = new List<int>();
+            using (IDataReader reader = cmd.ExecuteReader())
             {
-                if (!reader.IsDBNull(reader.GetOrdinal("WaageId")))
+                while (reader.Read())
                 {
-                    Waage waage = GetWaage(
-                        benutzer, conn, manId, 
-                        reader.GetInt32(reader.GetOrdinal("WaageId")));
-                    // A row whose connection string is empty makes GetWaage throw, which ends the
-                    // whole listing.
-                    if (waage != null)
-                        waagen.Add(waage);
+                    if (!reader.IsDBNull(reader.GetOrdinal("WaageId")))
+                        waageIds.Add(reader.GetInt32(reader.GetOrdinal("WaageId")));
                 }
             }
-        }
 
-        if (connClosed)
-            conn.Close();
+            foreach (int waageId in waageIds)
+            {
+                Waage waage = GetWaage(
+                    benutzer, conn, manId, 
+                    waageId);
+                // A row whose connection string is empty makes GetWaage throw, which ends the
+                // whole listing.
+                if (waage != null)
+                    waagen.Add(waage);
+            }
+        }
+        finally
+        {
+            if (connClosed)
+                conn.Close();
+        }
         return waagen;
     }
 
