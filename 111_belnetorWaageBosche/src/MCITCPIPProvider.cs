@@ -41,7 +41,7 @@ namespace belnetor.Waage.Bosche
 
 		public WaageReply Tara(decimal taraGewicht)
 		{
-			return sendCommand(string.Format("WEI.PTA{0}:{1}",_kanal,taraGewicht), false);
+			return sendCommand(string.Format(System.Globalization.CultureInfo.InvariantCulture, "WEI.PTA{0}:{1}",_kanal,taraGewicht), false);
 		}
 
 		public WaageReply TaraAusgleich()
@@ -141,7 +141,7 @@ namespace belnetor.Waage.Bosche
 
 		public WaageReply StueckgewichtBerechnen(decimal stck)
 		{
-			WaageReply result = sendCommand(string.Format("CNT.COU{0}:{1}",_kanal, stck), false);
+			WaageReply result = sendCommand(string.Format(System.Globalization.CultureInfo.InvariantCulture, "CNT.COU{0}:{1}",_kanal, stck), false);
 			return MCIReplyParser.ParseStueckgewichtBerechnen(result);
 		}
 
