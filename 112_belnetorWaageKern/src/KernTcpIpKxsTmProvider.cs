@@ -176,9 +176,9 @@ namespace belnetor.Waage.Kern
         /// <param name="e"></param>
         private void _tcpIpHelper_OnDataRecieved(object senger, DataRecievedEventArgs e)
         {
-            // Pushed data goes through KernReplyParser, which expects the 19-character layout, not
-            // the KXS-TM parser; other lengths are dropped silently.
-            var reply = KernReplyParser.ParseReply("", e.Message, true);
+            // Pushed data goes through the KXS-TM parser; replies it cannot parse are dropped
+            // silently.
+            var reply = KernReplyParserKxsTm.ParseReply("", e.Message, true);
             if (reply == null)
                 return;
             var args = new WaageEventArgs(reply);
