@@ -400,6 +400,7 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.RealTimeData.Helper
                     MengeBasisNks = elementItem.MengeBasisNks,
                     Preiseinheit = elementItem.Preiseinheit,
                     Sortierung = elementItem.Sortierung,
+                    Uebernehmen = elementItem.Uebernehmen,
                     StuecklistenTyp = (short)elementItem.StuecklistenTyp
                 };
                 hslContItem.Elemente.Add(elementContItem);
