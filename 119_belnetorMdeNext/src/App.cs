@@ -40,7 +40,7 @@ namespace belnetor.Mde.Next
 				content.SetValue (View.HorizontalOptionsProperty, LayoutOptions.FillAndExpand);
 
 				var grid = new Grid ();
-				grid.SetValue (View.HorizontalOptionsProperty, LayoutOptions.CenterAndExpand);
+				grid.SetValue (View.HorizontalOptionsProperty, LayoutOptions.FillAndExpand);
 				// Right padding (20) exceeds left (10), so right-aligned Feld2 and Feld4 stay
 				// clear of the right bar.
 				grid.SetValue (Layout.PaddingProperty, new Thickness (10, 8, 20, 12));
