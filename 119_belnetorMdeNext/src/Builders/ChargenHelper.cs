@@ -550,8 +550,8 @@ namespace belnetor.Mde.Next.Builders
 					var cb = chargen?.Find(c => c.Charge.ToLower() == mdePos.InitialBarcodeResult["Chargenummer"].ToLower());
 
 					// A scanned batch that is not among the target batches loses its preset.
-					// Unlike the lookups above, this comparison is case-sensitive.
-					if (cb != null && !mdePos.SollBelegPosition.Referenzen.SelectMany(a => a.Chargen).Any(c => c.Charge == cb.Charge))
+					// Like the lookups above, this comparison ignores case.
+					if (cb != null && !mdePos.SollBelegPosition.Referenzen.SelectMany(a => a.Chargen).Any(c => c.Charge.ToLower() == cb.Charge.ToLower()))
 						cb.Menge = null;
 				}
 			}
