@@ -118,7 +118,7 @@ namespace belnetor.Mde.Next.Builders
                         if (checkCharge && palPos.Chargen.Count(a => a.Menge > 0.0m) != 1)
                             return null;
 
-                        if (checkCharge) charge = palPos.Chargen[0].Charge;
+                        if (checkCharge) charge = palPos.Chargen.First(a => a.Menge > 0.0m).Charge;
                     }
                 }
             }
@@ -130,7 +130,7 @@ namespace belnetor.Mde.Next.Builders
                 if (ChargenBestaende.Count(a => a.Bestand > 0.0m) != 1)
                     return null;
 
-                var chargeBest = ChargenBestaende.First();
+                var chargeBest = ChargenBestaende.First(a => a.Bestand > 0.0m);
                 charge = chargeBest.Charge;
             }
 
@@ -395,14 +395,14 @@ namespace belnetor.Mde.Next.Builders
             // calculator for the article is used.
             var mengenCalc = (_mdePos.SollBelegPosition?.MengenCalculator ?? new MengenCalculator(_mdePos.ArtikelItem!));
             mdePosRef.Menge = mengenCalc.GetMenge(mdePosRef.MengeBasis.GetValueOrDefault(), _mdePos.MengeArt.GetValueOrDefault(), false);
-            // The base quantity is overwritten from the newly captured packages only. For a weight
+            // The base quantity is overwritten from all packages now on the reference. For a weight
             // unit it is their summed weight, e.g. 12.5 + 7.5 = 20. Otherwise it is the package
             // count, e.g. 2.
             mdePosRef.MengeBasis = mePosBasisMenge.IstGewichtseinheit ?
-                collies.Sum(a => a.Menge.GetValueOrDefault()) : collies.Count();
+                mdePosRef.Collies.Sum(a => a.Menge.GetValueOrDefault()) : mdePosRef.Collies.Count();
             // When the document unit is a weight unit, the document quantity is also the summed
-            // weight of the new packages, e.g. 20.
-            if(mePosMenge.IstGewichtseinheit) mdePosRef.Menge = collies.Sum(a => a.Menge.GetValueOrDefault());
+            // weight of all packages on the reference, e.g. 20.
+            if(mePosMenge.IstGewichtseinheit) mdePosRef.Menge = mdePosRef.Collies.Sum(a => a.Menge.GetValueOrDefault());
 
             // Es werden die Chargenanalyse Positionsreferenzen abgearbeitet
             foreach (var ch in mdePosRef.Chargen)
