@@ -557,8 +557,8 @@ namespace belnetor.Mde.Next.Builders
                 var mengeBasisRequired = sollPos.MengenCalculator.GetMengeBasis((sollPos.Menge ?? 0.0M) - (sollPos.MengeVerarbeitet ?? 0.0M), 
                                                                                 sollPos.MengeArt.GetValueOrDefault(), false);
                 // The whole remaining quantity is booked here when it fits, when this is the last
-                // of several candidates (which may then be overbooked), or when fullMenge is set.
-                if ((mengeBasisRequired >= menge.MengeBasis) || (i == sollPosns.Count - 1 && i > 0) || fullMenge)
+                // candidate (which may then be overbooked), or when fullMenge is set.
+                if ((mengeBasisRequired >= menge.MengeBasis) || (i == sollPosns.Count - 1) || fullMenge)
                 {
                     result.Add(await AddPalettePos(pal, palPos, fromNve, fromBelegjahr, lp, sollPos, menge));
                     return result;
