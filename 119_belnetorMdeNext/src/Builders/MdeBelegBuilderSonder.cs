@@ -160,6 +160,7 @@ namespace belnetor.Mde.Next.Builders
 
             // A null result from the provider counts as no selection.
             if (sollBeleg == null) { return false; }
+            SollBeleg = sollBeleg;
 
             // Positions without a storage place take the origin place, so a position with place 0
             // and origin 7 ends with place 7.
