@@ -164,6 +164,7 @@ namespace belnetor.Mde.Next.Builders
                 // position.
                 if (MdeRueckMeldung.ReferenzBelPosID != 0)
                 {
+                    FaBelPos = null;
                     if (MdeRueckMeldung.ReferenzBelPosIdAg.GetValueOrDefault() > 0)
                         FaBelPos = FaBeleg.Positions.Find(p => p.BelAGPosID == MdeRueckMeldung.ReferenzBelPosIdAg);
                     if (FaBelPos == null)
@@ -255,7 +256,7 @@ namespace belnetor.Mde.Next.Builders
 
                 vm.SelectCommand = new AsyncCommand<FaBelegZeitItem>(async (FaBelegZeitItem item) =>
                 {
-                    var faTupple = await SubmitFertigungsauftag(item.BelId, vm.FaBelegeFilterPosition, mitarbeiterNummer);
+                    var faTupple = await SubmitFertigungsauftag(item.BelId, vm.FaBelegeFilterPosition, Mitarbeiter.Nummer);
                     if (faTupple == null) return;
 
                     await _navigation.PopAsync();
@@ -273,7 +274,7 @@ namespace belnetor.Mde.Next.Builders
                     Mitarbeiter = mitarbeiter;
                     vm.Mitarbeiter = Mitarbeiter.Matchcode;
 
-                    var bels = await _faBelegService.GetFaBelegeZeits(Mitarbeiter.Nummer, vm.FaBelegeFilter);
+                    var bels = await _faBelegService.GetFaBelegeZeits(Mitarbeiter.Nummer, vm.FaBelegeFilter) ?? new List<FaBelegZeitItem>();
                     vm.FaBelege = bels.ToList();
 
                     // Re-applying the current mode refreshes the list view for the newly loaded
@@ -349,7 +350,7 @@ namespace belnetor.Mde.Next.Builders
 
                 vm.RequeryDataCommand = new AsyncCommand(async () =>
                 {
-                    var bels = await _faBelegService.GetFaBelegeZeits(mitarbeiterNummer, vm.FaBelegeFilter) ?? new List<FaBelegZeitItem>();
+                    var bels = await _faBelegService.GetFaBelegeZeits(Mitarbeiter.Nummer, vm.FaBelegeFilter) ?? new List<FaBelegZeitItem>();
                     vm.FaBelege = bels.ToList();
                     vm.SetModeCommand.Execute(vm.Mode);
                 });
@@ -392,13 +393,13 @@ namespace belnetor.Mde.Next.Builders
 
             vm.SubmitFaInputCommand = new AsyncCommand(async () =>
             {
+                // IsBusy blocks a second scan from running while the first is still awaiting;
+                // the scan that set it resets it in finally on every path.
+                if (vm.IsBusy)
+                    return;
+
                 try
                 {
-                    // IsBusy blocks a second scan from running while the first is still awaiting;
-                    // it is reset in finally on every path.
-                    if (vm.IsBusy)
-                        return;
-
                     vm.IsBusy = true;
                     var response = await ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArbeitsgang, vm.BelegPositionBezeichnung);
                     if (response != null)
@@ -568,11 +569,11 @@ namespace belnetor.Mde.Next.Builders
 
             vm.SubmitFaInputCommand = new AsyncCommand(async () =>
             {
+                if (vm.IsBusy)
+                    return;
+
                 try
                 {
-                    if (vm.IsBusy)
-                        return;
-
                     vm.IsBusy = true;
                     var response = await ProcessUserInputEvent(BelegartenUserInputEvents.UserInputArbeitsgang, vm.BelegPositionBezeichnung);
                     if (response != null)
