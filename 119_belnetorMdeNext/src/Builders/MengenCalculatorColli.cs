@@ -94,13 +94,12 @@ namespace belnetor.Mde.Next.Builders
             // factor; e.g. 25 base units at a factor of 10 give 2.5 packages.
             decimal mengeCalc = mengeBasis / _meItem.Umrechnung;
             // Non-weight units count whole packages, so any fractional remainder rounds up: 2.5
-            // becomes 3.5 here and then 3 after truncation by rounding to zero decimals only if
-            // Nks is zero.
+            // becomes 3.
             if (!_mengeneinheitenItem.IstGewichtseinheit)
             {
                 if ((mengeCalc - Math.Truncate(mengeCalc)) > 0.0M)
                 {
-                    mengeCalc++;
+                    mengeCalc = Math.Ceiling(mengeCalc);
                 }
             }
             mengeCalc = Math.Round(mengeCalc, (int)_meItem.Nks);
@@ -123,6 +122,10 @@ namespace belnetor.Mde.Next.Builders
         {
             // Works against the target position when one exists, otherwise against this position
             // itself.
+            if (_mengeneinheitenItem == null)
+            {
+                return null;
+            }
             var pos = _mdePos.SollBelegPosition == null ? _mdePos : _mdePos.SollBelegPosition;
             var calc = pos.MengenCalculator;
             if(_mdePos.SollBelegPosition == null && !mengeBasisRequired.HasValue)
@@ -147,9 +150,9 @@ namespace belnetor.Mde.Next.Builders
             collieList.AddRange(posRef.Collies);
             // Packages whose batch is already among the passed collies are dropped so they are not
             // subtracted twice; blank batches are kept.
-            collieList.RemoveAll(_ => !string.IsNullOrWhiteSpace(_.Charge) && collies.Any(c => c.Charge.ToLower() == _.Charge.ToLower()));
+            collieList.RemoveAll(_ => !string.IsNullOrWhiteSpace(_.Charge) && collies.Any(c => c.Charge?.ToLower() == _.Charge.ToLower()));
             // Same de-duplication by serial number, compared case-insensitively.
-            collieList.RemoveAll(_ => !string.IsNullOrWhiteSpace(_.Seriennummer) && collies.Any(c => c.Seriennummer.ToLower() == _.Seriennummer.ToLower()));
+            collieList.RemoveAll(_ => !string.IsNullOrWhiteSpace(_.Seriennummer) && collies.Any(c => c.Seriennummer?.ToLower() == _.Seriennummer.ToLower()));
 
             var restMenge = GetMenge(mengeBasisRequired.GetValueOrDefault());
             // Weight units subtract recorded weights scaled by the unit's factor; other units
