@@ -123,6 +123,7 @@ namespace belnetor.Mde.Next.Controls {
           { "Mandant", this.SettingsService.SelectedConnection.ManId }
         }).FirstOrDefault();
         await ValidateSoftwareVersion();
+        if (belegart == null) { return; }
         if (!await ValidateBelegartChoise(this.SettingsService, belegart)) { return; }
 
         // artikeln in belegart lesen und in artikeln schreiben
