@@ -130,6 +130,7 @@ namespace belnetor.Mde.Next.Controls
                     { "Kennzeichen", belegart.Kennzeichen },
                     { "Mandant", SettingsService.SelectedConnection.ManId }
                 }).FirstOrDefault();
+                if (belegart == null) return;
 
                 // A version mismatch only shows an exclamation; the workflow still continues.
                 await ValidateSoftwareVersion();
