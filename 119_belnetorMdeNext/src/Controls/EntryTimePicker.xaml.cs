@@ -432,6 +432,10 @@ namespace belnetor.Mde.Next.Controls
             }
         }
         /// <summary>
+        /// True only while Handle_Tapped seeds the hidden picker's Time.
+        /// </summary>
+        private bool _seedingPicker;
+        /// <summary>
         /// Shared tap handler for the value label, the title label and their grid. It opens the
         /// invisible TimePicker as a dialog.
         /// </summary>
@@ -442,9 +446,11 @@ namespace belnetor.Mde.Next.Controls
                 return;            
             // Seeds the hidden picker with the current value before opening it, so the dialog
             // starts at the existing time. A null Time opens at 00:00. Setting the same TimeSpan
-            // the picker already holds raises no change, so closing without changing anything does
-            // not call OnTimePickerPropertyChanged.
+            // the picker already holds raises no change, and a change made by seeding is ignored
+            // by OnTimePickerPropertyChanged, so opening alone submits nothing.
+            _seedingPicker = true;
             this.timePicker.Time = Time.GetValueOrDefault();
+            _seedingPicker = false;
             timePicker.Focus();
         }
         /// <summary>
@@ -472,7 +478,7 @@ namespace belnetor.Mde.Next.Controls
         {
             // Only the picker's Time property matters here. Other property notifications, such as
             // focus or layout, pass through.
-            if (e.PropertyName == "Time")
+            if (e.PropertyName == "Time" && !_seedingPicker)
             {
                 // Goes through the Time setter, which updates Text as well, so the shown string
                 // follows the picked value.
