@@ -11,7 +11,7 @@ public partial class IconedEntry : ContentView
 {
 #if OTHER_VERSION // repeat of the members of IconedEntry.xaml.cs (this piece adds KeyboardProperty)
     public static readonly BindableProperty AutoSubmitProperty = BindableProperty.Create(
-        propertyName: nameof(Text),
+        propertyName: nameof(AutoSubmit),
         returnType: typeof(bool),
         declaringType: typeof(IconedEntry),
         defaultValue: false,
@@ -356,19 +356,18 @@ public partial class IconedEntry : ContentView
         }
         else
         {
+            // The same re-entry guard without the delay. The check and the set run on the
+            // calling thread with no lock, so this covers re-entrant calls on that thread.
+            if (_insubmit) return;
+
             try
             {
-                // The same re-entry guard without the delay. The check and the set run on the
-                // calling thread with no lock, so this covers re-entrant calls on that thread.
-                if (_insubmit) return;
-
                 _insubmit = true;
                 SubmitCommand?.Execute(null);
             }
             finally
             {
-                // Runs on the early return too, which is harmless because the flag was already set
-                // by the call that is still running. It then clears the flag for later calls.
+                // Runs only for the call that set the flag, and clears it for later calls.
                 _insubmit = false;
             }
         }
