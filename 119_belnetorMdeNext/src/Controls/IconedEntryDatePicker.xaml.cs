@@ -363,7 +363,7 @@ namespace belnetor.Mde.Next.Controls
         static void DateChanged(BindableObject bindable, object oldValue, object newValue)
         {
             var control = (IconedEntryDatePicker)bindable;
-            control.IconedEntry.Text = ((DateTime?)newValue)?.ToString("dd.MM.yyyy");
+            control.IconedEntry.Text = ((DateTime?)newValue)?.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture);
         }
 
         public DateTime? Date
@@ -377,7 +377,7 @@ namespace belnetor.Mde.Next.Controls
                 // For 3 March 2024 this writes "03.03.2024". TextChanged parses that back to the
                 // same date, and because the value is equal the date is not changed again, so the
                 // round trip stops here.
-                Text = value?.ToString("dd.MM.yyyy");
+                Text = value?.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture);
             }
         }
 
@@ -409,7 +409,15 @@ namespace belnetor.Mde.Next.Controls
 
                 // GetValueOrDefault cannot return the default here, because Date was filled just
                 // above.
-                datePicker.Date = this.Date.GetValueOrDefault();
+                _insubmit = true;
+                try
+                {
+                    datePicker.Date = this.Date.GetValueOrDefault();
+                }
+                finally
+                {
+                    _insubmit = false;
+                }
                 // The picker is invisible, so Focus is what brings up the platform date dialog.
                 datePicker.Focus();
             });
@@ -431,10 +439,10 @@ namespace belnetor.Mde.Next.Controls
                     // The caller's command runs before Date is taken from Text, so it sees the old
                     // Date.
                     SubmitCommand?.Execute(null);
-                    // This uses culture-dependent DateTime.TryParse, unlike TextChanged. Date is
+                    // This uses the same exact invariant format as TextChanged. Date is
                     // only taken when the entry's validation reports no error and the text is
                     // non-empty.
-                    if (!IconedEntry.HasError && !string.IsNullOrEmpty(Text) && DateTime.TryParse(Text, out var date))
+                    if (!IconedEntry.HasError && !string.IsNullOrEmpty(Text) && DateTime.TryParseExact(Text, "dd.MM.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out var date))
                     {
                         Date = date;
                     }
