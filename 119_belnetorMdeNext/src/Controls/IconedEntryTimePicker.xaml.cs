@@ -33,14 +33,15 @@ namespace belnetor.Mde.Next.Controls
 
         /// <summary>
         /// Runs on every Text change, including the one made by the Time setter. Time is assigned
-        /// only when the text parses; otherwise it keeps its last value.
+        /// only when the text parses as hh:mm:ss, the form the Time setter writes and the "__:__:__"
+        /// masks give; otherwise (also a partial "07:05" while typing) it keeps its last value.
         /// </summary>
         private static void TextChanged(BindableObject bindable, object oldValue, object newValue)
         {
             // A failed cast leaves control null, which is only safe because this callback is
             // registered on this type alone.
             var control = bindable as IconedEntryTimePicker;
-            if (TimeSpan.TryParseExact((string) newValue, @"HH:mm", CultureInfo.InvariantCulture, TimeSpanStyles.None,
+            if (TimeSpan.TryParseExact((string) newValue, @"hh\:mm\:ss", CultureInfo.InvariantCulture, TimeSpanStyles.None,
                 out var time))
                 control.Time = time;
         }
@@ -266,6 +267,10 @@ namespace belnetor.Mde.Next.Controls
         /// True only while SubmitWraperCommand is running.
         /// </summary>
         private bool _insubmit;
+        /// <summary>
+        /// True only while ShowTimePickerCommand seeds the hidden picker's Time.
+        /// </summary>
+        private bool _seedingPicker;
 
         public static readonly BindableProperty TextChangedCommandProperty =
             BindableProperty.Create(nameof(TextChangedCommand), typeof(ICommand),
@@ -395,7 +400,15 @@ namespace belnetor.Mde.Next.Controls
                 // The format is set again before each opening so the dialog and its value always
                 // use 24-hour "HH:mm".
                 timePicker.Format="HH:mm";
-                timePicker.Time = Time.GetValueOrDefault();
+                _seedingPicker = true;
+                try
+                {
+                    timePicker.Time = Time.GetValueOrDefault();
+                }
+                finally
+                {
+                    _seedingPicker = false;
+                }
                 timePicker.Focus();
             });
             
@@ -436,17 +449,16 @@ namespace belnetor.Mde.Next.Controls
 
         /// <summary>
         /// The hidden TimePicker reports the user's choice only through its property-changed event.
-        /// Any change to its Time is copied into Time and submitted straight away.
+        /// Any change to its Time, other than seeding, is copied into Time and submitted straight away.
         /// </summary>
         private void OnTimePickerPropertyChanged(object sender, PropertyChangedEventArgs e)
         {
             // Other property changes, such as Format or focus, are ignored.
-            if (e.PropertyName == nameof(TimePicker.Time))
+            if (e.PropertyName == nameof(TimePicker.Time) && !_seedingPicker)
             {
                 Time = timePicker.Time;
-                // This also runs when ShowTimePickerCommand sets timePicker.Time before opening.
-                // If that value differs from the picker's current value, a submit happens before
-                // the user picks anything.
+                // Seeding by ShowTimePickerCommand before opening is skipped above, so a submit
+                // happens only when the user picks a time.
                 SubmitWraperCommand?.Execute(null);
             }
         }
