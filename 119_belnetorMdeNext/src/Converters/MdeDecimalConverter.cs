@@ -25,9 +25,10 @@ namespace belnetor.Mde.Next.Converters
     {
       var val = value as string;
       if (val == null) return null;
-      // A trailing "." is lost when the text becomes a decimal, so it is remembered here. For
-      // example, "12." becomes 12, and Convert shows the separator again so typing can continue.
-      _lastSeparator = val.EndsWith(".");
+      // A trailing "." or "," (ToMdeDecimal takes either) is lost when the text becomes a decimal,
+      // so it is remembered here. For example, "12," becomes 12, and Convert shows the separator
+      // again so typing can continue.
+      _lastSeparator = val.EndsWith(".") || val.EndsWith(",");
       return val.ToMdeDecimal();
     }
   }
