@@ -56,9 +56,9 @@ namespace belnetor.Mde.Next.DataProviders
                     // A failed validation keeps the list open so another order can be chosen.
                     if (!await validator.Validate(faBelegItem)) return;
                     await Navigation.PopAsync();
-                    // The result is a FaBelegItem, while the caller casts to a tuple; the awaited
+                    // The result is wrapped in a tuple, as the caller casts to a tuple; the awaited
                     // value must match that type.
-                    vm._taskCompletionSource.SetResult(faBelegItem);
+                    vm._taskCompletionSource.SetResult(new Tuple<FaBelegItem, FaBelegPositionItem>(faBelegItem, null));
                 }
                 catch (Exception ex)
                 {
