@@ -115,7 +115,7 @@ namespace belnetor.Mde.Next.DataProviders
 
                 if (!string.IsNullOrWhiteSpace(lt2) && !ladungstraegerArtikel.Exists(a => a.Ladungstraeger.ToLower() == lt2.ToLower()))
                 {
-                    var lt = ladungstraegers.FirstOrDefault(a => a.Ladungstraeger.ToLower() == lt2.ToLower());
+                    var lt = ladungstraegers?.FirstOrDefault(a => a.Ladungstraeger.ToLower() == lt2.ToLower());
                     
                     if (lt != null) ladungstraegerArtikel.Add(new MdeBelegPositionLadungstraeger { Mandant = lt.Mandant, Ladungstraeger = lt.Ladungstraeger, Typ = lt.Typ, IstHauptLadungstraeger = false });
                 }
