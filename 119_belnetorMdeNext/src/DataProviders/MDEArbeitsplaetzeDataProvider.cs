@@ -63,12 +63,13 @@ namespace belnetor.Mde.Next.DataProviders
         }
 
         /// <summary>
-        /// The list page relies on Get returning a list; if Get fails and returns null, the ToList
-        /// call throws.
+        /// The list page relies on Get returning a list; if Get fails and returns null, no list
+        /// is shown and null is returned.
         /// </summary>
         public async Task<MdeArbeitsplatzItem> SelectArbeitsplatz()
         {
             var items = await Get();
+            if (items == null) return null;
             var dt = Application.Current.Resources["Arbeitsplatz"] as DataTemplate;
 
             return await Navigation.NavigateToList<MdeArbeitsplatzItem>(AppResources.CaptionSelectArbeitsplatz, dt, items.ToList());
