@@ -58,8 +58,10 @@ namespace belnetor.Mde.Next.DataProviders
         public async Task<MitarbeiterItem> SelectMitarbeiter()
         {
             // A null user name is passed to load all employees; if loading fails, items is null
-            // and ToList throws.
+            // and no employee is selected.
             var items = await Get(null);
+            if (items == null)
+                return null;
             DataTemplate dt = Application.Current.Resources["Mitarbeiter"] as DataTemplate;
 
             MitarbeiterItem item =
