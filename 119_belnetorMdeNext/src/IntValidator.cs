@@ -34,7 +34,6 @@ namespace belnetor.Mde.Next
                 NumberFormatInfo.InvariantInfo,
                 out int result))
             {
-                ValidationMessage = defaultMessage;
                 return false;
             }
 
