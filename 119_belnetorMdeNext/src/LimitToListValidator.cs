@@ -27,7 +27,6 @@ namespace belnetor.Mde.Next
             // Comparison ignores case; ValidValues must be set or this throws.
             if (!this.ValidValues.Exists(a => a.ToUpper() == value.ToString().ToUpper()))
             {
-                ValidationMessage = defaultMessage;
                 return false;
             }
 
