@@ -59,14 +59,14 @@ namespace belnetor.Mde.Next
             if (input.ToLower().Contains("@user_"))
             {
                 // Zuerst müssen wir den gesamten String anpassen, um das tatsächliche Feld zu extrahieren.
-                var strWithPlaceholders = input.ToLower().Split(';').ToList().Where(f => f.Contains("@user_")).ToList();
+                var strWithPlaceholders = input.Split(';').ToList().Where(f => f.ToLower().Contains("@user_")).ToList();
                 foreach (var item in strWithPlaceholders)
                 {
                     foreach (var udf in position.UserDefinedFields)
                     {
                         // The match is a substring test, so a field name that is contained in a
                         // longer one can also match that segment.
-                        var field = item.Trim().Contains(udf.Field.ToLower());
+                        var field = item.Trim().ToLower().Contains(udf.Field.ToLower());
                         if (field)
                             input = input.Replace(item, udf.Value?.ToString());
                     }
