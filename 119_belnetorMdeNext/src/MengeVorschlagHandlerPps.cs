@@ -146,8 +146,8 @@ namespace belnetor.Mde.Next
 
                 if ((modus & MengeVorschlagMode.MengeArtikeliste) != 0)
                 {
-                    // Starts at 0, so an order with no matching article row offers 0 as its
-                    // Artikel candidate, which then wins the minimum.
+                    // Starts at 0; an order with no matching article row or quantity offers no
+                    // Artikel candidate.
                     var vorschlagFA = new MengePosition();
                     var artikelItem= mdeBuilder.MdeBelegart.Artikeln
                         .Find(a => a.Artikelnummer.ToLower() == fa.Artikelnummer.ToLower() &&
@@ -161,6 +161,7 @@ namespace belnetor.Mde.Next
 
                 if (artikelItem != null && !string.IsNullOrWhiteSpace(artikelItem.Artikelnummer) &&
                     artikelItem.Mengenvorschlag.HasValue)
+                {
                         vorschlagFA.MengeBasis += artikelItem.Mengenvorschlag.GetValueOrDefault();
                     if (veraenderung_default.MengeBasis == -1) veraenderung_default = vorschlagFA;
                     fa.MengeBasisSuggestions.Add(MengeVorschlagMode.Artikel, vorschlagFA.MengeBasis);
@@ -169,6 +170,7 @@ namespace belnetor.Mde.Next
                         veraenderung_default = vorschlagFA;
                         fa.MengeBasisSuggestions.SetCurrentSuggestion(MengeVorschlagMode.Artikel);
                     }
+                }
                 }
 
                 // MaxMenge für den Artikel
@@ -240,9 +242,9 @@ namespace belnetor.Mde.Next
                 // Ermittle Restmenge aus Sollposition
                 var restmengePosition = await GetMengeFromSoll(mdeBuilder, mdePos);
                 // If no scan value exists, the default takes the Restmenge value in place, and
-                // that number is logged under the Scann key.
+                // that number is logged under the FA_Menge key.
                 if (vorschlag_default.MengeBasis == -1) vorschlag_default.MengeBasis = restmengePosition.MengeBasis;
-                mdePos.MengeBasisSuggestions.Add(MengeVorschlagMode.Scann, vorschlag_default.MengeBasis);
+                mdePos.MengeBasisSuggestions.Add(MengeVorschlagMode.FA_Menge, vorschlag_default.MengeBasis);
                 mdePos.MengeBasisSuggestions.Add(MengeVorschlagMode.Restmenge, restmengePosition.MengeBasis);
                 if (restmengePosition.MengeBasis <= vorschlag_default.MengeBasis)
                 {
@@ -255,7 +257,7 @@ namespace belnetor.Mde.Next
             if ((modus & MengeVorschlagMode.Platzbestand) != 0 && Startup.ServiceProvider.GetService<ISettingsService>().Online && mdePos.ArtikelItem.LagerfuehrungBool)
             {
                 var lagerplatzMenge = await GetMengeFromLagerbestand(mdeBuilder, mdePos);
-                if (lagerplatzMenge != null)
+                if (lagerplatzMenge != null && mdePos.LagerPlatzID != 0)
                 {
                     if (lagerplatzMenge.MengeBasis < 0)
                         lagerplatzMenge.MengeBasis = 0;
@@ -370,8 +372,8 @@ namespace belnetor.Mde.Next
         public static async Task<MengePosition> GetMengeFromLagerbestand(MdeBelegBuilderBase mdeBuilder,
             MdeBelegPosition mdePos)
         {
-            // With no article or no bin, this returns an empty MengePosition rather than null, so
-            // the caller still records it as a candidate.
+            // With no article or no bin, this returns an empty MengePosition rather than null; the
+            // caller above skips it when no bin is selected.
             if (mdePos == null || string.IsNullOrEmpty(mdePos.Artikelnummer) || mdePos.LagerPlatzID == 0 )
                 return new MengePosition();
             // Platzmenge ermitteln via Online erst
