@@ -28,7 +28,6 @@ namespace belnetor.Mde.Next
                 NumberFormatInfo.InvariantInfo,
                 out double result))
             {
-                ValidationMessage = defaultMessage;
                 return false;
             }
 
