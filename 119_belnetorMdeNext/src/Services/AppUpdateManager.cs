@@ -55,13 +55,19 @@ namespace belnetor.Mde.Next.Services
 
                     if (userResponse)
                     {
-                        // The busy popup covers only the path lookup. If the lookup throws, the
-                        // popup stays open.
+                        // The busy popup covers only the path lookup. It is closed even if the
+                        // lookup throws.
                         await Rg.Plugins.Popup.Services.PopupNavigation.Instance.PushAsync(new BusyPopupPage(), true);
 
-                        var path = await new VersionsService(Xamarin.Forms.Application.Current.MainPage.Navigation).GetLatestVersion(plattform, latestVersion.ToString());
-
-                        await Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopAsync(true);
+                        string path;
+                        try
+                        {
+                            path = await new VersionsService(Xamarin.Forms.Application.Current.MainPage.Navigation).GetLatestVersion(plattform, latestVersion.ToString());
+                        }
+                        finally
+                        {
+                            await Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopAsync(true);
+                        }
 
                         await _updateService.Update(path);
                     }
