@@ -30,11 +30,9 @@ namespace belnetor.Mde.Next.Services
                                                             ArtikelMengenart? mengeart = null)
         {
             // Text arguments are URL-encoded; numeric ones are inserted as they are, and a null
-            // quantity kind leaves mengeart empty.
-            var qry = $"?arbeitsplatz={WebUtility.UrlEncode(arbeitsplatz)}&platzId={platzId}&artikel={WebUtility.UrlEncode(artikelnummer)}&auspraegungId={auspraegungId}&mengeart={mengeart}";
+            // quantity kind leaves mengeart empty; a set one is sent as its numeric short value.
+            var qry = $"?arbeitsplatz={WebUtility.UrlEncode(arbeitsplatz)}&platzId={platzId}&artikel={WebUtility.UrlEncode(artikelnummer)}&auspraegungId={auspraegungId}&mengeart={(short?)mengeart}";
             var endPoint = $"{SettingsService.Host}/api/artikel/ArtikelLagerplatzBestand/{SettingsService.SelectedConnection.Name}{qry}";
-            if (mengeart != null)
-                endPoint = $"{endPoint}/{mengeart}";
             return HttpRequestProvider.GetAsync<MengePosition>(endPoint);
         }
     }
