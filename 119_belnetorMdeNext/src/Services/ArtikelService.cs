@@ -32,7 +32,7 @@ namespace belnetor.Mde.Next.Services
                 var query = $"?page={page}&pagesize={pagesize}&search={WebUtility.UrlEncode(search)}";
                 var endPoint = $"{SettingsService.Host}/api/artikel/search/{SettingsService.SelectedConnection.Name}{query}";
                 // Follow-up pages load silently, so only the first page shows request feedback.
-                var res = await HttpRequestProvider.GetAsync<SearchResult<ArtikelItem>>(endPoint, silent: page > 0);
+                var res = await HttpRequestProvider.GetAsync<SearchResult<ArtikelItem>>(endPoint, silent: page > 1);
                 return res;
             }
             catch (Exception ex)
