@@ -17,9 +17,9 @@ namespace belnetor.Mde.Next.Services
         {
             try
             {
-                // search is not URL-encoded, so characters such as & or # in it would break the
+                // search is URL-encoded, so characters such as & or # in it do not break the
                 // query.
-                string query = $"?page={page}&pagesize={pagesize}&search={search}";
+                string query = $"?page={page}&pagesize={pagesize}&search={WebUtility.UrlEncode(search)}";
                 string endPoint = $"{SettingsService.Host}/api/lagerplatz/search/{SettingsService.SelectedConnection.Name}{query}";
                 return await HttpRequestProvider.GetAsync<SearchResult<LagerplaetzeItem>>(endPoint, "", false);
             }
@@ -37,7 +37,7 @@ namespace belnetor.Mde.Next.Services
             try
             {
                 // zaehllisteId is a path segment. The paging rules are the same as in SearchAsync.
-                string query = $"?page={page}&pagesize={pagesize}&search={search}";
+                string query = $"?page={page}&pagesize={pagesize}&search={WebUtility.UrlEncode(search)}";
                 string endPoint = $"{SettingsService.Host}/api/lagerplatz/search/inventur/{SettingsService.SelectedConnection.Name}/{zaehllisteId}{query}";
                 return await HttpRequestProvider.GetAsync<SearchResult<LagerplaetzeItem>>(endPoint, "", false);
             }
