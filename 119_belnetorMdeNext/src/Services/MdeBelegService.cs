@@ -104,9 +104,8 @@ namespace belnetor.Mde.Next.Services
 
         public Task<IEnumerable<MdeBelegListItem>> GetSollbelege(MdeBelegartenItem mdeBelegart, string machineId, string standort, bool silent = false)
         {
-            // machineId, the code and the user name are not URL-encoded here, unlike standort in
-            // GetIVbelege.
-            var args = $"?machineId={machineId}&mdeBelegKennzeichen={mdeBelegart.Kennzeichen}&user={SettingsService.MdeUser.UserName}&standort={standort}";
+            // machineId and the code are not URL-encoded here; the user name and standort are.
+            var args = $"?machineId={machineId}&mdeBelegKennzeichen={mdeBelegart.Kennzeichen}&user={WebUtility.UrlEncode(SettingsService.MdeUser.UserName)}&standort={WebUtility.UrlEncode(standort)}";
             var endPoint = $"{SettingsService.Host}/api/MdeData/SollBelege/{SettingsService.SelectedConnection.Name}{args}";
 
             return HttpRequestProvider.GetAsync<IEnumerable<MdeBelegListItem>>(endPoint, "", silent);
@@ -117,7 +116,7 @@ namespace belnetor.Mde.Next.Services
             // Only document types with IstSollBelegBool are sent, each as a repeated mdeBelegarten
             // parameter. If none match, bargs is empty and the URL contains "&&".
             var bargs = string.Join("&", mdeBelegart.Where(a => a.IstSollBelegBool).Select(a => $"mdeBelegarten={a.Kennzeichen}"));
-            var args = $"?machineId={machineId}&{bargs}&user={SettingsService.MdeUser.UserName}&standort={standort}";
+            var args = $"?machineId={machineId}&{bargs}&user={WebUtility.UrlEncode(SettingsService.MdeUser.UserName)}&standort={WebUtility.UrlEncode(standort)}";
             var endPoint = $"{SettingsService.Host}/api/MdeData/SollBelegeAnzahl/{SettingsService.SelectedConnection.Name}{args}";
 
             return HttpRequestProvider.GetAsync<IEnumerable<SollBelegeCounter>>(endPoint, "", silent);
