@@ -367,8 +367,14 @@ namespace belnetor.Mde.Next.Services
     public async Task SaveGlobalConfig()
     {
       _mdeGlobalConfig.Encrypt();
-      await new GlobalConfigService(null).SaveAsync(_mdeGlobalConfig);
-      _mdeGlobalConfig.Decrypt();
+      try
+      {
+        await new GlobalConfigService(null).SaveAsync(_mdeGlobalConfig);
+      }
+      finally
+      {
+        _mdeGlobalConfig.Decrypt();
+      }
     }
 
     public string GetTranslation(string value)
@@ -382,7 +388,7 @@ namespace belnetor.Mde.Next.Services
       var item = Dictionaries.FirstOrDefault(a => a.Ausdruck.ToLower() == value.ToLower());
       if (item == null)
         return value;
-      return item.LanguageItems.FirstOrDefault()?.Uebersetzung;
+      return item.LanguageItems.FirstOrDefault()?.Uebersetzung ?? value;
     }
   }
 }
