@@ -60,7 +60,7 @@ namespace belnetor.Mde.Next.Services
           if (silent)
           {
             new MdeBaseViewModel(Navigation).ShowInfo(AppResources.ErrSollBelegPositionGesperrt);
-            return ok;
+            return false;
           }
           else
             await DialogService.ShowErrorAsync(AppResources.ErrSollBelegPositionGesperrt);
@@ -103,6 +103,8 @@ namespace belnetor.Mde.Next.Services
         {
           await DialogService.ShowErrorAsync(AppResources.SollbelegNotFound);
         }
+        else
+          await DialogService.ShowErrorAsync(rex);
       }
       catch (Exception ex)
       {
@@ -132,6 +134,10 @@ namespace belnetor.Mde.Next.Services
           else
             await DialogService.ShowErrorAsync(AppResources.SollbelegNotFound);
         }
+        else if (silent)
+          new MdeBaseViewModel(Navigation).ShowInfo(rex.Message);
+        else
+          await DialogService.ShowErrorAsync(rex);
       }
       catch (Exception ex)
       {
@@ -165,6 +171,10 @@ namespace belnetor.Mde.Next.Services
           else
             await DialogService.ShowErrorAsync(AppResources.SollbelegNotFound);
         }
+        else if (silent)
+          new MdeBaseViewModel(Navigation).ShowInfo(rex.Message);
+        else
+          await DialogService.ShowErrorAsync(rex);
       }
       catch (Exception ex)
       {
@@ -194,6 +204,8 @@ namespace belnetor.Mde.Next.Services
         {
           await DialogService.ShowErrorAsync(AppResources.SollbelegNotFound);
         }
+        else
+          await DialogService.ShowErrorAsync(rex);
       }
       catch (Exception ex)
       {
@@ -223,6 +235,10 @@ namespace belnetor.Mde.Next.Services
           else
             await DialogService.ShowErrorAsync(AppResources.SollbelegNotFound);
         }
+        else if (silent)
+          new MdeBaseViewModel(Navigation).ShowInfo(rex.Message);
+        else
+          await DialogService.ShowErrorAsync(rex);
       }
       catch (Exception ex)
       {
@@ -256,6 +272,10 @@ namespace belnetor.Mde.Next.Services
           else
             await DialogService.ShowErrorAsync(AppResources.SollbelegNotFound);
         }
+        else if (silent)
+          new MdeBaseViewModel(Navigation).ShowInfo(rex.Message);
+        else
+          await DialogService.ShowErrorAsync(rex);
       }
       catch (Exception ex)
       {
