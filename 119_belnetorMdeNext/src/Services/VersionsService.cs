@@ -57,13 +57,13 @@ namespace belnetor.Mde.Next.Services
                 using (var client = new HttpClient())
                 {
                     client.Timeout = TimeSpan.FromMinutes(5);
+                    // When the host is unreachable, no file is created and an empty string is
+                    // returned, as for any other failure.
+                    var online = await CrossConnectivity.Current.IsRemoteReachable(SettingsService.IpAdress, SettingsService.Port, 5000);
+                    if (!online) return "";
                     using (var file = new FileStream(path, FileMode.Create, FileAccess.Write, FileShare.None))
                     {
-                        // When the host is unreachable, the empty file just created still exists
-                        // and its path is returned. Callers cannot tell from the path alone that
-                        // nothing was downloaded.
-                        var online = await CrossConnectivity.Current.IsRemoteReachable(SettingsService.IpAdress, SettingsService.Port, 5000);
-                        if (online) await HttpRequestProvider.DownloadAsync(endPoint, null, file, progress, cancellationToken);
+                        await HttpRequestProvider.DownloadAsync(endPoint, null, file, progress, cancellationToken);
                     }
                 }
                 return path;
