@@ -73,7 +73,7 @@ namespace belnetor.Mde.Next.Validators
                                     string.Format(AppResources.ErrorMengeGreaterThanBestandReservierung, realBestand - mengeRsv) + "\n" + AppResources.ConfirmationContinue);
                     }
 
-                    return new ValidationMessage(ValidationMessageType.Error, AppResources.ErrorMengeGreaterThanBestandReservierung);
+                    return new ValidationMessage(ValidationMessageType.Error, string.Format(AppResources.ErrorMengeGreaterThanBestandReservierung, realBestand - mengeRsv));
                 }
             }
 
