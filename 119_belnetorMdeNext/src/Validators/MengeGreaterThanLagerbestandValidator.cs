@@ -154,23 +154,15 @@ namespace belnetor.Mde.Next.Validators
 
             #region Prüfung gegen gesamt Bestand - Reservierung
 
-            // The reservation mode only matters here; Ignore sets the reserved quantity to 0 so
-            // that a real stock shortage is still reported.
+            // bestandBasisAll already has the reservations taken off (in Ignore mode none are
+            // read), so a quantity above it is raised whether or not reservations make up the
+            // gap; the reservation mode decides between warning and error.
             if (mengeBasis > bestandBasisAll)
             {
-                //Wenn reservierte Bestand nicht berücksichtig wird, kann Bestand da sein
-                if (resHelper.Mode == ReservierungCheckMode.Ignore)
-                    reservedMenge = 0;
+                if (resHelper.Mode == ReservierungCheckMode.Warning)
+                    return new ValidationMessage(ValidationMessageType.Warning, AppResources.ErrorMengeIsGreaterThanLagerbestandAndReservierung + "\n" + AppResources.ConfirmationContinue);
 
-                // When reservations make up the gap (reservedMenge not 0), no message is raised
-                // and the quantity passes.
-                if(reservedMenge == 0)
-                {
-                    if (resHelper.Mode == ReservierungCheckMode.Warning)
-                        return new ValidationMessage(ValidationMessageType.Warning, AppResources.ErrorMengeIsGreaterThanLagerbestandAndReservierung + "\n" + AppResources.ConfirmationContinue);
-
-                    return new ValidationMessage(ValidationMessageType.Error, AppResources.ErrorMengeIsGreaterThanLagerbestandAndReservierung);
-                }
+                return new ValidationMessage(ValidationMessageType.Error, AppResources.ErrorMengeIsGreaterThanLagerbestandAndReservierung);
             }
 
             #endregion
