@@ -27,9 +27,8 @@ namespace belnetor.Mde.Next.Validators {
 		private static ValidationMessage ValidateIntern(MdeBelegBuilderBase mdeBuilder, MitarbeiterItem item) {
 			var mitarbeiter = mdeBuilder._settingsService.LocalConnection.SelectByKey<MitarbeiterItem>(item);
 
-			// This fails only when the employee is both missing locally and marked inactive. If
-			// either condition is false, validation passes.
-			if (mitarbeiter == null && item.AktivBool == false)
+			// This fails when the employee is missing locally. Otherwise validation passes.
+			if (mitarbeiter == null)
 				return new ValidationMessage(ValidationMessageType.Error, string.Format(AppResources.ErrorMitarbeiterNotFound));
 
 			return new ValidationMessage(ValidationMessageType.None);
