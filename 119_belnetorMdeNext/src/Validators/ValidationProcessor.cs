@@ -20,18 +20,19 @@ namespace belnetor.Mde.Next.Validators
         private readonly Dictionary<string, IList> _validators = new();
 
         /// <summary>
-        /// These are static, so every instance uses the builder and navigation from the latest
-        /// BuildValidator call.
+        /// Each instance keeps the builder and navigation passed to the BuildValidator call that
+        /// created it.
         /// </summary>
-        private static MdeBelegBuilderBase _mdebelegBuilder;
-        private static INavigation _navigation;
+        private MdeBelegBuilderBase _mdebelegBuilder;
+        private INavigation _navigation;
         public IDialogService DialogService { get; } = Startup.ServiceProvider.GetService<IDialogService>();
 
         public static ValidationProcessor BuildValidator(MdeBelegBuilderBase mdeBelegBuilder, INavigation navigation)
         {
-            _mdebelegBuilder = mdeBelegBuilder;
-            _navigation = navigation;
-            return new();
+            var processor = new ValidationProcessor();
+            processor._mdebelegBuilder = mdeBelegBuilder;
+            processor._navigation = navigation;
+            return processor;
         }
 
         /// <summary>
