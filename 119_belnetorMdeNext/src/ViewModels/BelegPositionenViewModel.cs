@@ -215,6 +215,8 @@ namespace belnetor.Mde.Next.ViewModels
                 // key "ist" exists; First throws otherwise, and the error is then shown.
                 List<BelegPositionViewModel> deleteditems = MdeBelegPositionsGroupsShown.First(a => a.Key == "ist").Where(a => affected.FirstOrDefault(p => ReferenceEquals(p, a.MdeBelegPosition)) != null).ToList();
                 MdeBelegPositionsGroupsShown.First(a => a.Key == "ist").RemoveRange(deleteditems, NotifyCollectionChangedAction.Reset);
+                List<BelegPositionViewModel> deletedsource = MdeBelegPositionsGroups.First(a => a.Key == "ist").Where(a => affected.FirstOrDefault(p => ReferenceEquals(p, a.MdeBelegPosition)) != null).ToList();
+                MdeBelegPositionsGroups.First(a => a.Key == "ist").RemoveRange(deletedsource, NotifyCollectionChangedAction.Reset);
             }
             catch (Exception e)
             {
