@@ -224,13 +224,14 @@ namespace belnetor.Mde.Next.ViewModels
         {
             // Each call swaps in a fresh token source and cancels the one it replaced. The filter
             // is meant to run only after input has paused for 300 ms, not on every keystroke.
-            Interlocked.Exchange(ref throttleCts, new CancellationTokenSource()).Cancel();
+            var cts = new CancellationTokenSource();
+            Interlocked.Exchange(ref throttleCts, cts).Cancel();
 
             await Task.Delay(TimeSpan.FromMilliseconds(300));
 
-            // This reads the field, not a local copy, so it sees whatever token source the most
-            // recent call installed.
-            if (throttleCts.IsCancellationRequested) return;
+            // This reads the local copy, so it sees whether a later call replaced and cancelled
+            // this call's token source.
+            if (cts.IsCancellationRequested) return;
 
             FilterChargen();
         }
@@ -494,7 +495,7 @@ namespace belnetor.Mde.Next.ViewModels
                             NewItem = false
                         },
                         Menge = 0,
-                        MengeShown = charge.Menge?.ToString($"N{ArtikelItem.DezimalstellenBasis}", ci),
+                        MengeShown = 0m.ToString($"N{ArtikelItem.DezimalstellenBasis}", ci),
                         Verfallsdatum = charge.Verfallsdatum,
                         ShowListItem = true,
                         ShowDetailItem = false,
