@@ -333,6 +333,8 @@ namespace belnetor.Mde.Next.ViewModels
                         
                         // Copies the form into Charge before the lookup so the "new" branch below
                         // reuses the typed external number and date.
+                        if (Charge == null || !Charge.NewItem)
+                            Charge = new ChargeBestandItem() { NewItem = true };
                         Form2Charge();
 
                         //Exist Charge?
@@ -349,7 +351,7 @@ namespace belnetor.Mde.Next.ViewModels
                         if (charge == null)
                         {
                             //new   
-                            charge = Charge ?? new ChargeBestandItem()
+                            charge = Charge != null && Charge.NewItem ? Charge : new ChargeBestandItem()
                             {
                                 Charge = Chargenummer,
                                 ChargeExtern = null,
@@ -382,7 +384,7 @@ namespace belnetor.Mde.Next.ViewModels
 
                         // The scale handler may replace the raw text; an empty result leaves Menge
                         // unchanged.
-                        _mengeShown = await GetWaageInput(_mengeShown);
+                        MengeShown = await GetWaageInput(_mengeShown);
 
                         if (string.IsNullOrEmpty(_mengeShown))
                             return;
@@ -404,7 +406,7 @@ namespace belnetor.Mde.Next.ViewModels
                         Menge = menge;
 
                         //mengeShown - Dezimal/Tausender cultureIndependent
-                        _mengeShown = menge.ToString($"N{Parent.ArtikelItem.DezimalstellenBasis}", ci);
+                        MengeShown = menge.ToString($"N{Parent.ArtikelItem.DezimalstellenBasis}", ci);
 
                         //OnChange Menge calculate RestMenge
                         if (!await _mdeBuilder.ValidateEvent(BelegartenSubmitEvents.SubmitChargenMenge, Menge?.ToString(),
@@ -440,7 +442,7 @@ namespace belnetor.Mde.Next.ViewModels
                             _mengeShown = response.IstMenge.ToString();
 
                         //Menge realer wert "25.2"
-                        UnfocusedMengeCommand?.Execute(null);
+                        await ParseMengeAsync();
 
                         // Only a positive quantity submits automatically; zero or unparsed input
                         // keeps the screen open.
@@ -455,18 +457,18 @@ namespace belnetor.Mde.Next.ViewModels
 
                 SubmitCommand = new AsyncCommand(async () =>
                 {
+                    // Guards against double submission; the finally block always clears
+                    // IsBusy, including on the early return for an invalid form.
+                    if (IsBusy)
+                        return;
+
+                    IsBusy = true;
+
                     try
                     {
                         // Parses the quantity first so a value typed without leaving the field is
                         // still taken over.
-                        UnfocusedMengeCommand?.Execute(null);
-
-                        // Guards against double submission; the finally block always clears
-                        // IsBusy, including on the early return for an invalid form.
-                        if (IsBusy)
-                            return;
-
-                        IsBusy = true;
+                        await ParseMengeAsync();
 
                         if (!FormValid())
                             return;
@@ -512,8 +514,8 @@ namespace belnetor.Mde.Next.ViewModels
 
 
             /// <summary>
-            /// Resets only the batch, external and quantity error flags; the best-before error flag
-            /// is set here but never cleared.
+            /// Resets the batch, external, quantity and best-before error flags before
+            /// validating the form.
             /// </summary>
             private bool FormValid()
             {
@@ -521,6 +523,7 @@ namespace belnetor.Mde.Next.ViewModels
                 ChargeHasError = false;
                 ChargeExternHasError = false;
                 MengeHasError = false;
+                MhdHasError = false;
 
 
                 if (string.IsNullOrEmpty(Chargenummer))
@@ -533,7 +536,7 @@ namespace belnetor.Mde.Next.ViewModels
                 // External number is enforced only for new batches; existing batches keep whatever
                 // is stored.
                 if (ChargenConfig.ChargenummerExternRequired && String.IsNullOrEmpty(ChargenummerExtern) &&
-                    Charge.NewItem)
+                    (Charge == null || Charge.NewItem))
                 {
                     ChargeExternHasError = true;
                     ChargeExternErrorMessage = AppResources.ErrorValueNotNull;
@@ -595,6 +598,15 @@ namespace belnetor.Mde.Next.ViewModels
 
                 // A batch without a creation date is dated today.
                 Charge.ErstelltDatum = ErstelltDatum.HasValue ? ErstelltDatum : DateTime.Today; //Wenn War auf neue Charge ändert ... immer heute
+            }
+
+
+            private async Task ParseMengeAsync()
+            {
+                if (UnfocusedMengeCommand is AsyncCommand parseMenge)
+                    await parseMenge.ExecuteAsync();
+                else
+                    UnfocusedMengeCommand?.Execute(null);
             }
 
 
