@@ -89,7 +89,7 @@ namespace belnetor.Mde.Next.ViewModels
                 return null;
 
             //MHD-Periode nicht angegeben
-            if(!MhdPeriod.HasValue)
+            if(!MhdPeriod.HasValue && !string.IsNullOrWhiteSpace(MhdMe))
                 return null;
 
             //Wenn "USER_MHDME" nicht gesetzt ist dann gilt "USER_MHDVorlage" als Mindesthaltbarkeitsdatum
