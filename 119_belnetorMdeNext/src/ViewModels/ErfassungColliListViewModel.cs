@@ -242,7 +242,7 @@ namespace belnetor.Mde.Next.ViewModels
                     BarCodeParser.Parse(UserInput, MdeBuilder.MdeBelegart.GetProperty<string>(10103));
 
                     // If HandleUserInput is not set, no package is added.
-                    var colli = await HandleUserInput?.Invoke(UserInput);
+                    var colli = HandleUserInput == null ? null : await HandleUserInput.Invoke(UserInput);
                     if (colli != null)
                     {
                         var request = MdeBuilder._belegartenEventsService.GetRequest(BelegartenSubmitEvents.SubmitColli, MdeBuilder, MdePositionReferenz.Parent);
@@ -307,13 +307,13 @@ namespace belnetor.Mde.Next.ViewModels
 
         public async Task SplitItem(ErfassungColliViewModel item)
         {
+            // The busy flag keeps a second split or delete from starting while a popup is
+            // open. The finally block clears it once this operation ends.
+            if (IsBusy)
+                return;
+            IsBusy = true;
             try
             {
-                // The busy flag keeps a second split or delete from starting while a popup is
-                // open. The finally block always clears it, including on this early return.
-                if (IsBusy)
-                    return;
-                IsBusy = true;
 
                 UserInputPopUpPage popUp = new UserInputPopUpPage(AppResources.CaptionColliAnzahlSplit)
                 {
@@ -368,11 +368,11 @@ namespace belnetor.Mde.Next.ViewModels
 
         public async Task DeleteItem(ErfassungColliViewModel item)
         {
+            if (IsBusy)
+                return;
+            IsBusy = true;
             try
             {
-                if (IsBusy)
-                    return;
-                IsBusy = true;
 
                 ConfirmationPopUpPage popUp = new ConfirmationPopUpPage(AppResources.ConfirmDeleteColli ?? "")
                 {
