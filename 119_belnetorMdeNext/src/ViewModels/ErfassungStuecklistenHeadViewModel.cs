@@ -370,12 +370,12 @@ namespace belnetor.Mde.Next.ViewModels
 
             SelectArtikelCommand = new AsyncCommand(async () =>
             {
+                // IsBusy blocks a second lookup list while one is open.
+                if (IsBusy)
+                    return;
+                IsBusy = true;
                 try
                 {
-                    // IsBusy blocks a second lookup list while one is open.
-                    if (IsBusy)
-                        return;
-                    IsBusy = true;
                     ChangeBarBackgroundColor(null);
 
                     var artikel = await new ArtikelDataProvider(navigation)
@@ -494,14 +494,14 @@ namespace belnetor.Mde.Next.ViewModels
 
         async Task HandleLagerPlatzInput()
         {
+            // Re-entrancy guard: a second scan or submit while one is running is dropped, not
+            // queued.
+            if (_inLpInput)
+                return;
+
+            _inLpInput = true;
             try
             {
-                // Re-entrancy guard: a second scan or submit while one is running is dropped, not
-                // queued.
-                if (_inLpInput)
-                    return;
-
-                _inLpInput = true;
                 // The max-position-count check runs before any lookup, so a full document rejects
                 // new input right away.
                 bool valid = await MdeBuilder.Validator.ProcessToastStatus(new MdeBelPosMaxAnzahlValidator().ValidateAsync(MdeBuilder, MdeBelegPosition));
@@ -571,12 +571,12 @@ namespace belnetor.Mde.Next.ViewModels
 
         async Task HandleArtikelInput()
         {
+            if (_inartikelInput)
+                return;
+
+            _inartikelInput = true;
             try
             {
-                if (_inartikelInput)
-                    return;
-
-                _inartikelInput = true;
                 bool valid = await MdeBuilder.Validator.ProcessToastStatus(new MdeBelPosMaxAnzahlValidator().ValidateAsync(MdeBuilder, MdeBelegPosition));
                 if (!valid)
                 {
@@ -776,9 +776,8 @@ namespace belnetor.Mde.Next.ViewModels
             if (!await MdeBuilder.Validator.Validate(new Tuple<ArtikelItem, ArtikelVariantenItem>(artItem, artVariantItem)))
                 return false;
 
-            // This checks the article already on the current position, not artItem, against the
-            // location; on a first entry that article may still be null.
-            if (!await MdeBuilder.Validator.Validate(new Tuple<ArtikelItem, LagerplaetzeItem>(MdeBelegPosition.ArtikelItem, lagerPlatzItem)))
+            // This checks the new article against the location.
+            if (!await MdeBuilder.Validator.Validate(new Tuple<ArtikelItem, LagerplaetzeItem>(artItem, lagerPlatzItem)))
                 return false;
             #endregion
 
