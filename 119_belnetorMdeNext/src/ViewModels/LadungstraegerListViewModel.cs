@@ -71,9 +71,8 @@ namespace belnetor.Mde.Next.ViewModels
         {
             LadungstraegerPosition = true;
             {
-                // The main flag is not copied from the position's own carriers here, so these
-                // items start as not main.
-                Ladungstraegers.AddRange(pos.Ladungstraeger.Select(_ => new LadungstraegerItemViewModel { Parent = this, Ladungstrager = stammItems.FirstOrDefault(l => l.Ladungstraeger == _.Ladungstraeger), Anzahl=_.Anzahl}), NotifyCollectionChangedAction.Add);
+                // The main flag is copied from the position's own carriers here.
+                Ladungstraegers.AddRange(pos.Ladungstraeger.Select(_ => new LadungstraegerItemViewModel { Parent = this, Ladungstrager = stammItems.FirstOrDefault(l => l.Ladungstraeger == _.Ladungstraeger), Anzahl=_.Anzahl, IstHauptLadungstraeger = _.IstHauptLadungstraeger}), NotifyCollectionChangedAction.Add);
 
             }
             if (ladungstraeger.Any())
@@ -176,18 +175,18 @@ namespace belnetor.Mde.Next.ViewModels
                         }
 
                         var result = await GetUserInputPopUpValues(item);
-                        // Only carriers picked from the master data are changed here. A scan of a
-                        // carrier that is already listed opens the popup with its values, but the
-                        // result is discarded and the existing item keeps its count and flag.
-                        if (result != null && isUserItem)
+                        // Carriers picked from the master data are added to the list. A scan of a
+                        // carrier that is already listed opens the popup with its values and the
+                        // result updates the existing item.
+                        if (result != null)
                         {
+                            // Clears the main flag on every item already in the list before the
+                            // item is updated, so it ends up as the only one marked
+                            // main. This runs only when the popup returned true for the main flag.
+                            RefreshMainLadungstraeger(result.ValueBool);
                             item.Anzahl = result.ValueInteger;
                             item.IstHauptLadungstraeger = result.ValueBool;
-                            // Clears the main flag on every item already in the list before the
-                            // new item is added, so the new item ends up as the only one marked
-                            // main. This runs only when the popup returned true for the main flag.
-                            RefreshMainLadungstraeger(item.IstHauptLadungstraeger);
-                            Ladungstraegers.Add(item);
+                            if (isUserItem) Ladungstraegers.Add(item);
                         }
                     }
                 }
@@ -207,11 +206,11 @@ namespace belnetor.Mde.Next.ViewModels
 
         public async Task DeleteItem(LadungstraegerItemViewModel item)
         {
+            // Ignores a delete while another dialog is busy. The flag is reset in the finally
+            // block, even when the confirmation throws.
+            if (IsBusy) return;
             try
             {
-                // Ignores a delete while another dialog is busy. The flag is reset in the finally
-                // block, even when the confirmation throws.
-                if (IsBusy) return;
                 IsBusy = true;
                 var popUp = new ConfirmationPopUpPage(AppResources.ConfirmDeleteLT ?? "")
                 {
@@ -239,12 +238,12 @@ namespace belnetor.Mde.Next.ViewModels
 
         public async Task<UserInputPopUpValues> GetUserInputPopUpValues(LadungstraegerItemViewModel item)
         {
+            // Returns null while another popup or delete confirmation is running. Callers then
+            // treat it like a cancelled input, so a second scan during an open dialog is
+            // dropped.
+            if (IsBusy) return null;
             try
             {
-                // Returns null while another popup or delete confirmation is running. Callers then
-                // treat it like a cancelled input, so a second scan during an open dialog is
-                // dropped.
-                if (IsBusy) return null;
                 IsBusy = true;
 
 
