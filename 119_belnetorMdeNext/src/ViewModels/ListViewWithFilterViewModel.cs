@@ -174,7 +174,10 @@ namespace belnetor.Mde.Next.ViewModels
 
                     // Items is already cleared, so a page without items shows an empty list.
                     if (items.Items == null)
+                    {
+                        OnPropertyChanged(nameof(IsVisibleNoEntry));
                         return;
+                    }
                     
                     ResultItems = items.Items.ToList();
 
