@@ -379,6 +379,7 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 try
                 {
+                    CrossNFC.Current.OnMessageReceived -= OnNFCMessageReceived;
                     CrossNFC.Current.OnMessageReceived += OnNFCMessageReceived;
                     CrossNFC.Current.StartListening();
                     _NfcOn = true;
