@@ -358,6 +358,7 @@ namespace belnetor.Mde.Next.ViewModels
 
                         var result = await new LagerplatzDataProvider(Navigation).SearchAsync(0, 0, kurzbezeichnung, false);
                         LpItem = result;
+                        PalettenItem = null;
                     }
 
                     // The busy flag is dropped before chaining into SetLagerplatzCommand, whose
