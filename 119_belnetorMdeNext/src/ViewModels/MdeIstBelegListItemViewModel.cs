@@ -149,8 +149,8 @@ namespace belnetor.Mde.Next.ViewModels
 					switch (BelegItem.BelegStatus)
 					{
 						case BelegStatus.Fehler:
-							// This msg is never used; ShowMemo displays Meldung directly, even
-							// when it is blank.
+							// This msg is not passed on; ShowMemo applies the same fallback
+							// when Meldung is blank.
 							msg = string.IsNullOrWhiteSpace(BelegItem?.Meldung)
 								? Resources.AppResources.MessageBelegStatusError
 								: BelegItem?.Meldung;
@@ -202,7 +202,7 @@ namespace belnetor.Mde.Next.ViewModels
                 {
                     MdeBeleg = beleg,
                     ClearMemoMode = Constants.ClearMemoMode.ClearDatabase,
-                    Memo = BelegItem.Meldung,
+                    Memo = string.IsNullOrWhiteSpace(BelegItem.Meldung) ? AppResources.MessageBelegStatusError : BelegItem.Meldung,
                     Title1 = BelegItem.Feld1,
                     Title2 = string.Join(AppResources.TrennzeichenPunkt, list)
                 };
