@@ -53,7 +53,7 @@ namespace belnetor.Mde.Next.ViewModels
         public LayoutOptions MdeUserHandMode { 
             // A Handmodus of 0, or no user at all, puts the controls at the end of the layout. Any
             // other value puts them at the start.
-            get => SettingsService.MdeUser?.Handmodus.GetValueOrDefault() == 0 ? LayoutOptions.EndAndExpand : LayoutOptions.StartAndExpand;
+            get => (SettingsService.MdeUser?.Handmodus).GetValueOrDefault() == 0 ? LayoutOptions.EndAndExpand : LayoutOptions.StartAndExpand;
         }
         private bool _multiSelect;
 
@@ -97,13 +97,13 @@ namespace belnetor.Mde.Next.ViewModels
                 try
                 {
                     // In single-select mode every row with a StId is cleared first, so at most one
-                    // position stays selected. Returning early skips the list refresh and the
-                    // weight update.
+                    // position stays selected. Returning early skips the list refresh.
                     if (!_multiSelect)
                     {
                         foreach (var item in PalettenShowList.Where(a => a.StId != 0))
                             item.Selected = false;
                         SelectedObject.Selected = !SelectedObject.Selected;
+                        OnPropertyChanged(nameof(GewichtGesamtShow));
                         return;
                     }
 
@@ -166,10 +166,8 @@ namespace belnetor.Mde.Next.ViewModels
                                 // again for each matching row.
                                 if ((!string.IsNullOrEmpty(palItem.Artikelnummer) && palItem.Artikelnummer.ToLower() == artInit.Item1.Artikelnummer.ToLower()) && await mdeBuilder.ValidateEvent(BelegartenSubmitEvents.SubmitVeAuswahlFilter, ScannerInput) == true)
                                 {
-                                    // Setting Selected to _multiSelect means a scan in
-                                    // single-select mode clears the matching rows instead of
-                                    // selecting them.
-                                    palItem.Selected = _multiSelect;
+                                    // Matching rows are selected in both modes.
+                                    palItem.Selected = true;
                                     palItem.SortIndexSelected = PalettenList.Any() ? PalettenList.Max(a => a.SortIndexSelected) + 1 : 1;
                                 }
                             }
@@ -196,7 +194,7 @@ namespace belnetor.Mde.Next.ViewModels
                                 // The scan matches a row on any of three things: a PalKey prefix
                                 // (unit number before the colon), an exact article number, or one
                                 // of its EANs. The article number and EAN comparisons ignore case.
-                                if ((palItem.PalKey.StartsWith(ScannerInput) || (!string.IsNullOrWhiteSpace(palItem.Artikelnummer) && palItem.Artikelnummer.ToLower() == ScannerInput.ToLower()) || palItem.EANNummern.Exists(a => a.ToLower() == ScannerInput.ToLower())) && await mdeBuilder.ValidateEvent(BelegartenSubmitEvents.SubmitVeAuswahlFilter, ScannerInput) == true)
+                                if ((palItem.PalKey == ScannerInput || palItem.PalKey.StartsWith(ScannerInput + ":") || (!string.IsNullOrWhiteSpace(palItem.Artikelnummer) && palItem.Artikelnummer.ToLower() == ScannerInput.ToLower()) || palItem.EANNummern.Exists(a => a.ToLower() == ScannerInput.ToLower())) && await mdeBuilder.ValidateEvent(BelegartenSubmitEvents.SubmitVeAuswahlFilter, ScannerInput) == true)
                                 {
                                     palItem.Selected = _multiSelect;
                                     palItem.SortIndexSelected = PalettenList.Any() ? PalettenList.Max(a => a.SortIndexSelected) + 1 : 1;
@@ -231,10 +229,14 @@ namespace belnetor.Mde.Next.ViewModels
                         if (pal == null) continue;
                         if (pal.IsMischPalette)
                         {
-                            // First throws if the pallet has no position with this StId. The
-                            // exception is reported by the catch below and the dialog stays open.
-                            var remove = pal.Positionen.First(a => a.StID == palItem.StId);
-                            pal.Positionen.Remove(remove);
+                            // A row without a matching position stands for the whole pallet,
+                            // which is then detached below.
+                            var remove = pal.Positionen.FirstOrDefault(a => a.StID == palItem.StId);
+                            if (remove != null)
+                            {
+                                pal.Positionen.Remove(remove);
+                                continue;
+                            }
                         }
 
                         // The parent is found through the unit's Vater keys. A missing parent
@@ -258,17 +260,17 @@ namespace belnetor.Mde.Next.ViewModels
         #region Methods
         /// <summary>
         /// This must run before any command is used, because every command reads PalettenList and
-        /// Palette. _mengeart is assigned after flattening, so the quantities built here are
-        /// computed with the previous Mengenart.
+        /// Palette. _mengeart is assigned before flattening, so the quantities built here are
+        /// computed with the given Mengenart.
         /// </summary>
         public void SetPalette(PalettenItem palette, ArtikelMengenart mengeart, bool untieMischPalette)
         {
             Palette = palette;
+            _mengeart = mengeart;
             PalettenList = new List<PaletteSelectFlatItem>();
             PalettenList.AddRange(ToPaletteSelectFlatItems(null, null, palette, untieMischPalette, 0));
 
             RefreshPalettenShowList();
-            _mengeart = mengeart;
         }
         private PaletteSelectFlatItem ToPaletteSelectItem(PaletteSelectFlatItem parent, PalettenPosItem pos, int? freigabeStatus, int index)
         {
@@ -368,7 +370,7 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 item.Selected = !item.Selected;
                 if (item.Selected)
-                    item.SortIndexSelected = PalettenList.Any() ? PalettenList.Max(a => a.SortIndexSelected) : 1;
+                    item.SortIndexSelected = PalettenList.Any() ? PalettenList.Max(a => a.SortIndexSelected) + 1 : 1;
                 else
                     item.SortIndexSelected = 0;
             }
