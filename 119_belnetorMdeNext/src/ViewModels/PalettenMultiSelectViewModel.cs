@@ -140,7 +140,7 @@ namespace belnetor.Mde.Next.ViewModels
                                 // Prefix match on PalKey selects every position of a scanned
                                 // shipping unit, because the shipping unit is the first part of
                                 // the key.
-                                if (item.PalKey.StartsWith(ScannerInput))
+                                if (item.PalKey == ScannerInput || item.PalKey.StartsWith(ScannerInput + ":"))
                                     item.Selected = true;
                                 // Article number and EAN checks run for every row independently,
                                 // so one input can tick rows through several rules at once.
@@ -187,6 +187,8 @@ namespace belnetor.Mde.Next.ViewModels
 
         public void SetPalettenPositionen(IEnumerable<PalettenItem> paletten, ArtikelMengenart mengeart)
         {
+            // The unit is stored before the rows are built, so the quantities use this mengeart.
+            _mengeart= mengeart;
             // Replaces the list instead of clearing it, so previous rows are discarded on each
             // call.
             PalettenShowList = new ObservableRangeCollection<PaletteSelectFlatItem>();
@@ -196,9 +198,6 @@ namespace belnetor.Mde.Next.ViewModels
                     .AddRange(item.Positionen
                         .Select(a=> ToPaletteSelectItem(item,a)),System.Collections.Specialized.NotifyCollectionChangedAction.Add);
             }
-            // The unit is stored only after the rows are built, so the quantities above are
-            // computed with the value left from the previous call, not with this mengeart.
-            _mengeart= mengeart;
         }
         /// <summary>
         /// Builds one flat row per pallet position. PalKey joins shipping unit, document year and
