@@ -155,8 +155,8 @@ namespace belnetor.Mde.Next.ViewModels
                     }
 
                     // pList1 is only filled from earlier lines back to the last Info line; if none
-                    // of them has an ArtikelItem, the list is empty and indexing it throws.
-                    if (pList1[0].UserDefinedFields.Contains("USER_PickPlatzID"))
+                    // of them has an ArtikelItem, the list is empty and no pick location is suggested.
+                    if (pList1.Count > 0 && pList1[0].UserDefinedFields.Contains("USER_PickPlatzID"))
                     {
                         // The same rule holds for the pick location: all collected lines must
                         // carry one value in USER_PickPlatzID.
