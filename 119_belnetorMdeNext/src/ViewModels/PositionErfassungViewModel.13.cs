@@ -62,9 +62,8 @@ namespace belnetor.Mde.Next.ViewModels
 			var pos = await MdeBuilder.InitMdebelegPosition(artItem, artVariantItem, lagerPlatzItem, MdeBelegPosition.SollBelegPosition);
 			if (await MdeBuilder.Validator.Validate(artItem) == false) return false;
 			if (await MdeBuilder.Validator.Validate(new Tuple<ArtikelItem, ArtikelVariantenItem>(artItem, artVariantItem)) == false) return false;
-			// Checks the storage place against MdeBelegPosition.ArtikelItem, which is still the
-			// previously shown position at this point, not necessarily artItem.
-			if (await MdeBuilder.Validator.Validate(new Tuple<ArtikelItem, LagerplaetzeItem>(MdeBelegPosition.ArtikelItem, lagerPlatzItem)) == false) return false;
+			// Checks the storage place against the article being entered, artItem.
+			if (await MdeBuilder.Validator.Validate(new Tuple<ArtikelItem, LagerplaetzeItem>(artItem, lagerPlatzItem)) == false) return false;
 			//now we have valid item's//
 			if (pos.SollBelegPosition?.LagerPlatzID > 0)
 			{
