@@ -560,6 +560,7 @@ namespace belnetor.Mde.Next.ViewModels
             finally
             {
                 inSubmit = false;
+                this.IsBusy = false;
                 
                 SetFocus?.Invoke(BelegConstants.ScannerArtikel);
             }
@@ -570,7 +571,10 @@ namespace belnetor.Mde.Next.ViewModels
         {
             // The target location is asked for the last position of the Beleg; it is null when the
             // Beleg has no positions.
-            var lpItem = await RequestZielLagerplatz(MdeBuilder.MdeBeleg.Positionen.LastOrDefault(), true);
+            var lastPos = MdeBuilder.MdeBeleg.Positionen.LastOrDefault();
+            if (lastPos == null)
+                return false;
+            var lpItem = await RequestZielLagerplatz(lastPos, true);
             if (lpItem == null)
                 return false;
 
@@ -685,15 +689,17 @@ namespace belnetor.Mde.Next.ViewModels
 
             // Saving is skipped when a save is already running, saving is disabled, or the Beleg
             // has no positions; the event checks below can stop it before anything is written.
+            bool saving = false;
             if (!InSaveMDeBeleg && MdeBuilder.MdeBeleg.SaveMode != MdeDataSaveModus.Disabled && MdeBuilder.MdeBeleg.Positionen.Count > 0)
             {
                 InSaveMDeBeleg = true;
+                saving = true;
                 if (MdeBuilder.SollBeleg != null && MdeBuilder.SollBeleg.IsVirtuell)
                 {
                     var ok = await MdeBuilder.ValidateEvent(BelegartenSubmitEvents.OnSaveLieferscheinVirtuell, null);
                     if (!ok)
                     {
-                        InSaveMDeBeleg = true;
+                        InSaveMDeBeleg = false;
                         return;
                     }
                 }
@@ -703,7 +709,7 @@ namespace belnetor.Mde.Next.ViewModels
                     var ok = await MdeBuilder.ValidateEvent(BelegartenSubmitEvents.OnSaveBelegMengeExpectedNotZero, null);
                     if (!ok)
                     {
-                        InSaveMDeBeleg = true;
+                        InSaveMDeBeleg = false;
                         return;
                     }
                 }
@@ -712,7 +718,7 @@ namespace belnetor.Mde.Next.ViewModels
             // A Sollbeleg counts as finished only when no stacked Beleg still holds a position
             // with MengeArt NoChange and CanTruncateSollbeleg agrees; then the save closes it
             // without asking.
-            if (!InSaveMDeBeleg && isSollBeleg
+            if (saving && isSollBeleg
                 && MdeBelegeStack.Where(b => b.Positionen.Where(p => p.MengeArt == NoChange).Count() > 0).Count() == 0
                 && CanTruncateSollbeleg(MdeBuilder.SollBeleg))
             {
@@ -720,7 +726,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
 
             // 1. frage, ob aktueller Lieferschein/Kommissionierung als "erledigt" gesetzt werden soll...
-            if (!InSaveMDeBeleg && MdeBuilder.MdeBeleg.SaveMode != MdeDataSaveModus.Disabled && MdeBuilder.MdeBeleg.Positionen.Count > 0)
+            if (saving && MdeBuilder.MdeBeleg.SaveMode != MdeDataSaveModus.Disabled && MdeBuilder.MdeBeleg.Positionen.Count > 0)
             {
                 if (isSollBeleg)
                 {
@@ -851,7 +857,7 @@ namespace belnetor.Mde.Next.ViewModels
                         MdeBelegPosition.LagerPlatzID = 0;
                         MdeBelegPosition.ArtikelItem = null;
                         MdeBelegPosition.Artikelnummer = null;
-                        MdeBuilder.MdeBeleg.Positionen.Last().Menge = 0;
+                        MdeBelegPosition.Menge = 0;
                         OnPropertyChanged(nameof(Menge));
                         Artikelnummer = null;
                         SetFocus?.Invoke(BelegConstants.ScannerLpEntry);
@@ -926,14 +932,15 @@ namespace belnetor.Mde.Next.ViewModels
                     var inLocalPositions = posnsFlat.Where(p => p.SollBelegPosition != null &&
                         p.SollBelegPosition.PositionId == mdePos.PositionId).FirstOrDefault();
 
-                    await Device.InvokeOnMainThreadAsync(
+                    var takeOver = await Device.InvokeOnMainThreadAsync(
                     () =>
                     {
-                        if (!MdeUserMessageBox.ShowMessage(string.Format(AppResources.CaptionPositionTakeOver, mdePos.LfdNr, mdePos.Artikelnummer),
-                            AppResources.Hint, MessageBoxType.JaNein)) ;
-                        return;
+                        return MdeUserMessageBox.ShowMessage(string.Format(AppResources.CaptionPositionTakeOver, mdePos.LfdNr, mdePos.Artikelnummer),
+                            AppResources.Hint, MessageBoxType.JaNein);
                     }
                         );
+                    if (!takeOver)
+                        return;
 
                     // takeover position...
                     await SetMdePositionWithoutValidations(mdePos);
