@@ -295,7 +295,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
                     //Buchung aus Restmenge
                     if (menge <= tmpMdeBelegPosition.Menge && tmpMdeBelegPosition.ToMengePosition().Chargen.Count == 1)
                     {
-                        tmpMdeBelegPosition.SetMenge(MdeBelegPosition.ToMengePosition().Pull(menge));
+                        tmpMdeBelegPosition.SetMenge(tmpMdeBelegPosition.ToMengePosition().Pull(menge));
                     }
 
                     var mengePos = tmpMdeBelegPosition.ToMengePosition();
@@ -534,7 +534,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
                     return false;
 
                 MdeBuilder.MdeBeleg.Memo = result.Memo;
-                // Returns true even after an error, so callers treat a failed dialog like a save.
+                // Returns false after an error, so callers do not treat a failed dialog like a save.
                 result.UserFields.Overwrite(MdeBuilder.MdeBeleg.UserDefinedFields);
             }
             else
@@ -551,7 +551,7 @@ public partial class PositionErfassungViewModel : MdeBaseViewModel
             ShowError(ex.Message);
         }
 
-        return true;
+        return false;
     }
 
     public async Task<BelegKopfInfoPageResult> ShowMdeBelegKopfInfoAbf(bool editMemo)
