@@ -276,12 +276,12 @@ namespace belnetor.Mde.Next.ViewModels
                 // others within each group.
                 IEnumerable<EinheitenItem> EinheitenList = this.EinheitenDataProvider.GetAll(
                     e => e.ArtikelID == this.MdeBelegPosition.ArtikelID
-                    && (e.Verpackungseinheit
+                    && ((e.Verpackungseinheit
                     && e.ArtikelVerpackungen.Where(
                         q => q.ArtikelID == this.MdeBelegPosition.ArtikelID
                         && q.Menge == (this.MdeBelegPosition.MengeAvailable == 0 ? (decimal)QuantityReference.Value : 1)
                         ).Any())
-                    || e.Bestelleinheit || e.ISO == itmArtikel.ISOEinheit || e.ISO == itmArtikel.ISOGewicht || e.ISO == "PAL").ToList()
+                    || e.Bestelleinheit || e.ISO == itmArtikel.ISOEinheit || e.ISO == itmArtikel.ISOGewicht || e.ISO == "PAL")).ToList()
                     .OrderByDescending(p => p.ISO == itmArtikel.ISOEinheit)
                     .ThenBy(p => p.ISO == this.MdeBelegPosition.ISOEinheit);
 
@@ -345,7 +345,7 @@ namespace belnetor.Mde.Next.ViewModels
                 // without a date sort first, so a FirstOrDefault over all rows could return null.
                 if (this.ChargeBestandItems.FirstOrDefault(a => a.Verfallsdatum != null) != null)
                 {
-                    this.MdeBelegPosition.ChargeDatum = this.ChargeBestandItems.OrderBy(a => a.Verfallsdatum).Select(a => a.Verfallsdatum).FirstOrDefault();
+                    this.MdeBelegPosition.ChargeDatum = this.ChargeBestandItems.Where(a => a.Verfallsdatum != null).OrderBy(a => a.Verfallsdatum).Select(a => a.Verfallsdatum).FirstOrDefault();
                 }
             }
         }
@@ -383,6 +383,8 @@ namespace belnetor.Mde.Next.ViewModels
 #if OTHER_VERSION // other version: needs members that exist nowhere; nothing calls AssignLadungstraeger
         async void AssignLadungstraeger()
         {
+            try
+            {
             // The dialog's first button means the whole carrier is assigned. Any other result
             // clears the WholeLoadingEquipment flag.
             if (await Row2Dialog.Show
@@ -402,6 +404,11 @@ namespace belnetor.Mde.Next.ViewModels
             }
 
             await HandleOnlineKommissionierungMode(MdePositionsType.Palettenkommissionierung);
+            }
+            catch (Exception exc)
+            {
+                ShowError(exc.Message);
+            }
         }
 #endif
 
