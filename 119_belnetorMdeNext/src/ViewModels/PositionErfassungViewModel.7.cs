@@ -230,7 +230,7 @@ namespace belnetor.Mde.Next.ViewModels
                                 sollBelegMode = SollBelegUpdateMode.Save;
                         }
                         else
-                            sollBelegMode = SollBelegUpdateMode.Update;
+                            sollBelegMode = SollBelegUpdateMode.Save;
                     }
                     break;
                 }
