@@ -24,13 +24,15 @@ namespace belnetor.Mde.Next.ViewModels
         public async Task<bool> OnBarcodeScanned()
         {
             bool result = true;
+            bool ownsInput = false;
 
             try
             {
                 await Task.Delay(1);
 
                 // Re-entrancy guard. A scan that arrives while another is still being processed
-                // returns true and does nothing. The flag is always cleared in the finally block.
+                // returns true and does nothing. The flag is cleared in the finally block only by
+                // the scan that set it.
                 if (_inLpInput)
                 {
                     return true;
@@ -41,6 +43,7 @@ namespace belnetor.Mde.Next.ViewModels
                 string value = Kurzbezeichnung;
 
                 _inLpInput = true;
+                ownsInput = true;
 
                 // The position-count limit is checked before any lookup. When it is reached, the
                 // input is cleared and no location or shipping unit is loaded.
@@ -182,7 +185,10 @@ namespace belnetor.Mde.Next.ViewModels
             }
             finally
             {
-                _inLpInput = false;
+                if (ownsInput)
+                {
+                    _inLpInput = false;
+                }
                 // The short delay lets the scan's UI updates settle before the bindings are
                 // refreshed and focus is reset.
                 await Task.Delay(100);
