@@ -588,9 +588,9 @@ namespace belnetor.Mde.Next.ViewModels
                 if (!BilderVisible)
                     return null;
                 var bilderVisible = MdeBuilder.MdeBeleg.Bilder.Count;
-                var posBilder = MdeBelegPosition?.Bilder.Count;
-                // When MdeBelegPosition is null, posBilder is null and the nullable sum is null,
-                // so the text is empty; BilderVisible only lets this through if the document
+                var posBilder = MdeBelegPosition?.Bilder.Count ?? 0;
+                // When MdeBelegPosition is null, posBilder counts as 0, so only the document
+                // photos are counted; BilderVisible only lets this through if the document
                 // itself has photos.
                 var anz = (bilderVisible + posBilder).ToString();
                 return anz.Length > 1 ? "9+" : anz;
