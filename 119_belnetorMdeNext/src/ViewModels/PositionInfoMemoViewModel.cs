@@ -70,10 +70,10 @@ namespace belnetor.Mde.Next.ViewModels
         {
             get
             {
-                // The memo is loaded lazily and reloaded whenever the cached text is blank. Lookup
+                // The memo is loaded lazily while no text is cached. Lookup
                 // order is the position memo, then the position's USER_MdeMemo field, then the
                 // article's field under the lowercase key.
-                if (string.IsNullOrWhiteSpace(_memo) && MdeBelegPosition != null)
+                if (_memo == null && MdeBelegPosition != null)
                 {
                     //Belegposition
                     if (!string.IsNullOrWhiteSpace(MdeBelegPosition.Memo))
@@ -113,12 +113,12 @@ namespace belnetor.Mde.Next.ViewModels
             SaveMemoCommand =
                 new AsyncCommand(() =>
                 {
+                    // Guards against double taps while a save is in progress.
+                    if (IsBusy)
+                        return Task.CompletedTask;
+
                     try
                     {
-                        // Guards against double taps while a save is in progress.
-                        if (IsBusy)
-                            return Task.CompletedTask;
-
                         IsBusy = true;
 
                         MdeBelegPosition.Memo = Memo;
