@@ -259,11 +259,12 @@ namespace belnetor.Mde.Next.ViewModels
                         {
                             ListSource.Clear();
                             // Matching is case-insensitive on order id, article number and match
-                            // code; a null FilterString, Artikelnummer or Matchcode throws inside
-                            // the continuation rather than filtering.
-                            List<PpsZeitBatchSelectFaItemViewModel> test = StammdatenFaBelege.Where(a => (a.FaBelId.ToString().ToUpper().Contains(FilterString.ToUpper())) ||
-                            (a.Artikelnummer.ToUpper().Contains(FilterString.ToUpper())) ||
-                            (a.Matchcode.ToUpper().Contains(FilterString.ToUpper()))).ToList();
+                            // code; a null FilterString, Artikelnummer or Matchcode is treated as
+                            // empty text.
+                            string filter = (FilterString ?? string.Empty).ToUpper();
+                            List<PpsZeitBatchSelectFaItemViewModel> test = StammdatenFaBelege.Where(a => (a.FaBelId.ToString().ToUpper().Contains(filter)) ||
+                            ((a.Artikelnummer ?? string.Empty).ToUpper().Contains(filter)) ||
+                            ((a.Matchcode ?? string.Empty).ToUpper().Contains(filter))).ToList();
                             // With no matches the list simply stays empty after the Clear above.
                             if (test.Any()) ListSource.AddRange(test, System.Collections.Specialized.NotifyCollectionChangedAction.Add);
                         }, CancellationToken.None, TaskContinuationOptions.OnlyOnRanToCompletion, TaskScheduler.FromCurrentSynchronizationContext());
@@ -329,10 +330,10 @@ namespace belnetor.Mde.Next.ViewModels
                                             ErfassungMode = !readonlyMode
                                         };
                                         ErfasstFaBelege.Insert(0, erfasst);
-                                        // ListSource is updated directly here; the Erfasst list
-                                        // gets the same item at the same position so both stay in
+                                        // ListSource only takes the item when it shows the
+                                        // Erfasst list, at the same position so both stay in
                                         // step.
-                                        ListSource.Insert(0, erfasst);
+                                        if (Mode == PpsZeitSelectFaMode.Erfasst) ListSource.Insert(0, erfasst);
                                         var selected = StammdatenFaBelege.Find(a => a.FaBeleg.BelId == fa.FaBelId);
                                         if (selected != null) selected.Selected = true;
                                         OnPropertyChanged("SubmitColor");
@@ -359,7 +360,7 @@ namespace belnetor.Mde.Next.ViewModels
             ErfasstFaBelege = new List<PpsZeitBatchSelectFaItemViewModel>();
             foreach (var fb in faBelege)
             {
-                ErfasstFaBelege.Add(new PpsZeitBatchSelectFaItemViewModel() { FaBeleg = fb, Mode = PpsZeitSelectFaMode.Erfasst, ErfassungMode = !readOnlyMode });
+                ErfasstFaBelege.Add(new PpsZeitBatchSelectFaItemViewModel() { FaBeleg = fb, Mode = PpsZeitSelectFaMode.Erfasst, ErfassungMode = !readOnlyMode, DeleteItemCommand = ItemDeleteCommand });
                 // Marks matching Stammdaten rows as picked; call this after SetStammFaBelege, or
                 // no rows are found to mark.
                 var selected = StammdatenFaBelege.Find(a => a.FaBelId == fb.BelId);
