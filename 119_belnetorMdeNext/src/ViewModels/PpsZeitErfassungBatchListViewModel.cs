@@ -167,12 +167,12 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 // The swap and cancel must come before the delay, so an earlier call still waiting
                 // finds its replacement token cancelled once a newer call starts.
-                CancellationTokenSource resetCts = Interlocked.Exchange(ref throttleCts, new CancellationTokenSource());
+                CancellationTokenSource ownCts = new CancellationTokenSource();
+                CancellationTokenSource resetCts = Interlocked.Exchange(ref throttleCts, ownCts);
                 resetCts.Cancel();
                 await Task.Delay(TimeSpan.FromMilliseconds(300));
-                // Reads the field after the delay, so it checks the token a newer call may have
-                // installed and cancelled, not the one this call created.
-                if (throttleCts.IsCancellationRequested) return;
+                // Checks the token this call created, which a newer call cancels when it starts.
+                if (ownCts.IsCancellationRequested) return;
                 ListSource.Clear();
                 if (string.IsNullOrEmpty(ArbeitsgaengeFilter))
                     ListSource.AddRange(_filteredList);
