@@ -165,7 +165,7 @@ namespace belnetor.Mde.Next.ViewModels
                 // The reverse of End: SetDuration yields an end time on the template, which is
                 // kept as the time of day and then cleared.
                 this.MdeRueckmeldung.SetDuration(value);
-                _end = MdeRueckmeldung.DatumZeitEnde.GetValueOrDefault().TimeOfDay;
+                _end = MdeRueckmeldung.DatumZeitEnde?.TimeOfDay;
                 this.MdeRueckmeldung.DatumZeitEnde = null;
 
                 OnPropertyChanged(nameof(Duration));
