@@ -154,8 +154,8 @@ namespace belnetor.Mde.Next.ViewModels
                 // When a position such as "123/4" was scanned, the search keeps only the part
                 // before the first slash and moves the full value into FaBelegeFilterPosition. For
                 // example, "123/4" becomes the filter "123".
-                if (!string.IsNullOrWhiteSpace(FaBelegeFilterPosition) &&
-                    FaBelegeFilterPosition.Split('/')[0] != FaBelegeFilter)
+                if ((string.IsNullOrWhiteSpace(FaBelegeFilterPosition) && FaBelegeFilter?.Contains("/") == true) ||
+                    (!string.IsNullOrWhiteSpace(FaBelegeFilterPosition) && FaBelegeFilterPosition.Split('/')[0] != FaBelegeFilter))
                 {
                     FaBelegeFilterPosition = FaBelegeFilter;
                     FaBelegeFilter = FaBelegeFilter.Split('/')[0];
