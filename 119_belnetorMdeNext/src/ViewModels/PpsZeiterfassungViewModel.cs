@@ -516,7 +516,9 @@ namespace belnetor.Mde.Next.ViewModels
                     // Clearing the end also clears the duration.
                     if (!End.HasValue)
                     {
-                        Duration = null;
+                        _duration = null;
+                        MdeRueckMeldung.DatumZeitEnde = null;
+                        OnPropertyChanged(nameof(Duration));
                         return;
                     }
 
