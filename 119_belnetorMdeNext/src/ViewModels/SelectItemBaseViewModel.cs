@@ -65,6 +65,7 @@ namespace belnetor.Mde.Next.ViewModels
         public ICommand SubmitCanceledCommand { get; set; }
         public Action<Object> SubmitItem { get; set; }
         protected internal CancellationTokenSource throttleCts = new CancellationTokenSource();
+        private bool _itemSubmitted;
 
         public SelectItemBaseViewModel(INavigation navigation, DataTemplate itemTemplate)
         {
@@ -95,7 +96,10 @@ namespace belnetor.Mde.Next.ViewModels
                             ListSource.AddRange(result, NotifyCollectionChangedAction.Add);
                     }, CancellationToken.None, TaskContinuationOptions.OnlyOnRanToCompletion, TaskScheduler.FromCurrentSynchronizationContext());
                 }
-                catch (Exception) {
+                catch (TaskCanceledException) {
+                }
+                catch (Exception ex) {
+                    ShowError(ex.Message);
                 }
 
             });
@@ -108,17 +112,21 @@ namespace belnetor.Mde.Next.ViewModels
                 if (result == null || result.Count() != 1)
                     return;
 
-                // Sets the awaited result before going back. SetResult throws if a result was
-                // already set.
-                _taskCompletionSource.SetResult(result.First());
+                // Sets the awaited result before going back, and goes back only if no result was
+                // set before.
+                if (!_taskCompletionSource.TrySetResult(result.First()))
+                    return;
                 await Navigation.PopAsync();
             });
 
             SubmitItem = async (item) => {
                     // Goes back first, and only then completes the awaited result with the tapped
-                    // item.
+                    // item; a second tap or submit after an item was chosen is ignored.
+                    if (_itemSubmitted || _taskCompletionSource.Task.IsCompleted)
+                        return;
+                    _itemSubmitted = true;
                     await Navigation.PopAsync();
-                    _taskCompletionSource.SetResult((T)item);
+                    _taskCompletionSource.TrySetResult((T)item);
             };
 
             GetDataCommand = new AsyncCommand(async () =>
