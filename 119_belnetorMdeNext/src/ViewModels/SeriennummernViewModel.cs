@@ -252,10 +252,11 @@ namespace belnetor.Mde.Next.ViewModels
                         // A stock item is toggled in two places: the master
                         // SeriennummerBestandsGroups and the selected row. The row can be a clone
                         // made by SetModeCommand, so each copy has its own Selected flag.
-                        var snView = this.SeriennummerBestandsGroups[0].FirstOrDefault(a => a.Seriennummer == SelectedObject.Seriennummer);
+                        var snView = this.SeriennummerBestandsGroups.SelectMany(a => a).FirstOrDefault(a => a.Seriennummer == SelectedObject.Seriennummer);
+                        var newSelected = !SelectedObject.Selected;
                         if (snView != null)
-                            snView.Selected = !snView.Selected;
-                        SelectedObject.Selected = !SelectedObject.Selected;
+                            snView.Selected = newSelected;
+                        SelectedObject.Selected = newSelected;
                         // RestMenge's setter ignores the value and only raises change
                         // notifications for the quantity, the progress and the colors; assigning 0
                         // is just the refresh trigger.
@@ -467,7 +468,7 @@ namespace belnetor.Mde.Next.ViewModels
                             Mode = SeriennummernMode.Erfasst
                         };
                         this.ErfasstSeriennummernGroup[0].Insert(0, snItem);
-                        ListSource[0].Insert(0, snItem);
+                        if (Mode == SeriennummernMode.Erfasst) ListSource[0].Insert(0, snItem);
 
                         // The matching stock entry is marked as picked, so the stock list shows it
                         // as taken.
@@ -556,7 +557,7 @@ namespace belnetor.Mde.Next.ViewModels
                 var ans = await _mdeBuilder.ProcessInitFieldEvent(req);
                 // If the init event returns a serial different from the proposed text, that serial
                 // is used directly and the popup is skipped.
-                if (ans != null && !string.IsNullOrWhiteSpace(ans.Seriennummer) && text.ToLower() != ans.Seriennummer) return new List<string> { ans.Seriennummer };
+                if (ans != null && !string.IsNullOrWhiteSpace(ans.Seriennummer) && !string.Equals(text, ans.Seriennummer, StringComparison.OrdinalIgnoreCase)) return new List<string> { ans.Seriennummer };
 
                 var popUp = new UserInputPopUpPage(AppResources.CaptionSeriennummernAutovorschlag)
                 {
