@@ -40,6 +40,7 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 SettingsService.IpAdress = value;
                 OnPropertyChanged("IpAdress");
+                (GetConnectionsCommand as AsyncCommand)?.RaiseCanExecuteChanged();
             }
         }
 
@@ -50,6 +51,7 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 SettingsService.Port = value;
                 OnPropertyChanged("Port");
+                (GetConnectionsCommand as AsyncCommand)?.RaiseCanExecuteChanged();
             }
         }
 
@@ -172,11 +174,11 @@ namespace belnetor.Mde.Next.ViewModels
             });
 
             // SyncDatabaseCommand has no CanExecute predicate, so this branch always runs. It
-            // re-applies the stored connection through the setter, which also clears the last
-            // user, language and Arbeitsplatz.
+            // loads the stored connection into the field, leaving the last user, language and
+            // Arbeitsplatz untouched.
             if (SyncDatabaseCommand.CanExecute(null))
             {
-                SelectedConnection = SettingsService.SelectedConnection;
+                _selectedConnection = SettingsService.SelectedConnection;
             }
 
             ToggleOnlineCommand = new AsyncCommand(async () =>
