@@ -22,6 +22,8 @@ namespace belnetor.Mde.Next.ViewModels
 
         private VorgangItem _vorgang;
 
+        private bool _bestaetigt;
+
         public readonly Builders.MdeBelegBuilderBase MdeBuilder;
 
         public IAsyncCommand SelectCommand { get; set; }
@@ -406,6 +408,10 @@ namespace belnetor.Mde.Next.ViewModels
 
                             // The page is popped before the result is set, so the awaiting caller
                             // resumes with this screen already gone.
+                            if (_bestaetigt)
+                                return;
+                            _bestaetigt = true;
+
                             await Navigation.PopAsync();
                             _taskCompletionSource.SetResult(VorgangItem);
                         }
@@ -500,11 +506,11 @@ namespace belnetor.Mde.Next.ViewModels
                 Projektnummer = VorgangItem.Projektnummer
             };
 
-            // The page shows the builder's current document and memo, not the header object built
-            // above.
+            // The page shows the header object built above; the memo comes from the builder's
+            // current document.
             var page = new Views.BelegKopfInfoPage(MdeBuilder, Resources.AppResources.CaptionUserFields, title2)
             {
-                MdeBeleg = MdeBuilder.MdeBeleg,
+                MdeBeleg = mdeBeleg,
                 Sollbeleg = MdeBuilder.SollBeleg,
                 Memo = MdeBuilder.MdeBeleg.Memo
             };
