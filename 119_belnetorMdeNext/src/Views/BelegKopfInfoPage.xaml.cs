@@ -30,6 +30,7 @@ namespace belnetor.Mde.Next.Views
         private bool _lieferadresseVisible= false;
         private bool _editMemo = false;
         private ICommand _submitCommand = null;
+        private bool _submitting = false;
         #endregion
 
         #region public Properties
@@ -190,6 +191,9 @@ namespace belnetor.Mde.Next.Views
             ConfigureBelegInfoPages(mdeBuilder);
             SubmitCommand = new AsyncCommand(async () =>
             {
+                if (_submitting)
+                    return;
+                _submitting = true;
                 // userdefinierte Felder vorhanden? dann Event ausführen
                 if (_userfields != null && _userfields.Any())
                 {
@@ -202,14 +206,17 @@ namespace belnetor.Mde.Next.Views
 
                     bool result = await MdeBuilder.ValidateEvent(request);
                     if (!result)
+                    {
+                        _submitting = false;
                         return;
+                    }
                 }
 
                 // The page is popped before the result is set, so code awaiting ClosedTask resumes
-                // after navigation has finished; a second successful submit would call SetResult
-                // again on an already completed source.
+                // after navigation has finished; a submit that is already running or has
+                // completed ignores further runs.
                 await Navigation.PopAsync();
-                _taskCompletionSource.SetResult(new BelegKopfInfoPageResult
+                _taskCompletionSource.TrySetResult(new BelegKopfInfoPageResult
                 {
                     Memo = Memo,
                     UserFields = _userfields
