@@ -26,10 +26,9 @@ namespace belnetor.Mde.Next.Views
             var details = __f;
             details.ActionEdit.Clicked += OnEditClicked;
             subCategory.Content = details;
-            // Copies the page's BindingContext as it is at construction time. A context assigned
-            // to the page later is not copied here, so the child pages would need their own
-            // assignment.
-            subCategory.BindingContext = this.BindingContext;
+            // Binds to the page's BindingContext, so a context assigned to the page later also
+            // reaches the child pages.
+            subCategory.SetBinding(BindableObject.BindingContextProperty, new Binding(nameof(BindingContext), source: this));
             details.HeaderCaption = "CaptionBelegPositionBestand";
             this.Children.Add(subCategory);
             var __i = new global::belnetor.Mde.Next.Controls.DoubleListView();
@@ -40,7 +39,7 @@ namespace belnetor.Mde.Next.Views
             var subCategory1 = new ContentPage { Title = "Menge" };
             var childList = __i;
             subCategory1.Content = childList;
-            subCategory1.BindingContext = this.BindingContext;
+            subCategory1.SetBinding(BindableObject.BindingContextProperty, new Binding(nameof(BindingContext), source: this));
             childList.HasDataImage = false;
             childList.HasSubText = false;
             childList.HasToolbar = false;
