@@ -267,6 +267,7 @@ namespace belnetor.Mde.Next.Views
             }
             catch (Exception)
             {
+                throw;
             }
 
             return _pictures;
