@@ -29,6 +29,7 @@ namespace belnetor.Mde.Next.Views
         private Dictionary<string, ArtikelBestandItem> _serienNrBestand;
 
         private IEnumerable<ArtikelPicturetem> _pictures;
+        private bool _submitted = false;
 
         private PositionInfoLagerbestandViewModel _lagerbestandViewModel;
         private PositionInfoPalettenbestandViewModel _palettenbestandViewModel;
@@ -89,10 +90,14 @@ namespace belnetor.Mde.Next.Views
                 }
 
                 // The page is popped before the result is set, so code awaiting ClosedTask resumes
-                // after navigation back. SetResult throws if the command runs a second time after
-                // the task is already complete.
+                // after navigation back. A second run that reaches this point is ignored, so it
+                // neither pops again nor sets the result twice.
+                if (_submitted)
+                    return;
+                _submitted = true;
+
                 await Navigation.PopAsync();
-                _taskCompletionSource.SetResult(new BelegKopfInfoPageResult
+                _taskCompletionSource.TrySetResult(new BelegKopfInfoPageResult
                 {
                     Memo = MdeBelegPosition.Memo,
                     UserFields = mdeBelegPosition.UserDefinedFields
