@@ -146,8 +146,9 @@ namespace belnetor.Mde.Next.Views
                         }
                     });
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    Device.BeginInvokeOnMainThread(() => new MdeBaseViewModel(Navigation).ShowError(ex.Message));
                 }
             });
         }
@@ -193,7 +194,8 @@ namespace belnetor.Mde.Next.Views
                 // current client and user is built and flagged IsNew, which selects the dialog
                 // title.
                 var fav = favBelArt != null
-                    ? belArt.Belegart.Favoriten.Find(a => a.Typ == FavoritTyp.Belegart)
+                    ? belArt.Belegart.Favoriten.Find(a => a.Typ == FavoritTyp.Belegart &&
+                        a.UserName.ToLower() == SettingsService.MdeUser.UserName.ToLower())
                     : new BelegartenUserFavoritenItem
                     {
                             Kennzeichen = belArt.Belegart.Kennzeichen,
