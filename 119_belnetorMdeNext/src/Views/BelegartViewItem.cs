@@ -28,6 +28,7 @@ namespace belnetor.Mde.Next.Views
                 OnPropertyChanged("Favorite");
                 OnPropertyChanged("FavoriteMenuItemCaption");
                 OnPropertyChanged("Bezeichnung");
+                OnPropertyChanged("FarbeIdHex");
             }
         }
         public bool Favorite { get { return Belegart!=null && Belegart.Favorite; } }
@@ -47,7 +48,8 @@ namespace belnetor.Mde.Next.Views
                     &&!string.IsNullOrWhiteSpace(a.Matchcode)
                     ))
                     title = Belegart.Favoriten.Find(a => a.Typ == FavoritTyp.MdeBelegart
-                            && a.UserName.ToLower() == UserName.ToLower()).Matchcode;
+                            && a.UserName.ToLower() == UserName.ToLower()
+                            && !string.IsNullOrWhiteSpace(a.Matchcode)).Matchcode;
                 // Translation runs on whichever title was chosen, the user's label included.
                 // Without a SettingsService the title is returned untranslated.
                 if (SettingsService != null)
@@ -63,14 +65,15 @@ namespace belnetor.Mde.Next.Views
                 // name or the user's favourite has a blank FarbeIdHex.
                 var defaultColor = (Color)Application.Current.Resources["Interactive"];
 
-                if (string.IsNullOrWhiteSpace(UserName))
+                if (string.IsNullOrWhiteSpace(UserName) || Belegart == null)
                     return defaultColor;
                 if (Belegart.Favoriten.Exists(a => a.Typ == FavoritTyp.MdeBelegart
                     && a.UserName.ToLower() == UserName.ToLower()
                     &&!string.IsNullOrWhiteSpace(a.FarbeIdHex)
                     ))
                     defaultColor = Color.FromHex(Belegart.Favoriten.Find(a => a.Typ == FavoritTyp.MdeBelegart
-                                && a.UserName.ToLower() == UserName.ToLower()).FarbeIdHex);
+                                && a.UserName.ToLower() == UserName.ToLower()
+                                && !string.IsNullOrWhiteSpace(a.FarbeIdHex)).FarbeIdHex);
                 return defaultColor;
             }
         }
