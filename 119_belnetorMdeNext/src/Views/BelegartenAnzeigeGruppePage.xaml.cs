@@ -153,6 +153,11 @@ namespace belnetor.Mde.Next.Views
                                 {"Kennzeichen", belegart.Kennzeichen},
                                 {"Mandant", SettingsService.SelectedConnection.ManId}
                             }).FirstOrDefault();
+                            if (belegart == null)
+                            {
+                                new MdeBaseViewModel(Navigation).ShowError(AppResources.ErrorNoRight);
+                                return;
+                            }
 
                             // A version mismatch only shows a notice and does not stop the
                             // workflow.
