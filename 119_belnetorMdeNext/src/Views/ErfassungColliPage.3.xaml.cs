@@ -97,7 +97,7 @@ namespace belnetor.Mde.Next.Views
                 // With no row set, the delete icon starts at row 0 and spans the number and weight
                 // rows.
                 Grid.SetRowSpan(deleteIcon, 2);
-                Grid.SetColumn(deleteIcon, 3);
+                Grid.SetColumn(deleteIcon, 2);
                 var deleteTap = new TapGestureRecognizer();
                 // Each row item must expose DeleteItemCommand in the same way.
                 deleteTap.SetBinding(TapGestureRecognizer.CommandProperty, "DeleteItemCommand");
