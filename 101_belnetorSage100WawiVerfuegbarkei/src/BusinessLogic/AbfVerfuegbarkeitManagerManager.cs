@@ -340,7 +340,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
                   belVerursacher.Menge -= aCal.CalculateMenge(menge);
                   belVerursacher.MengeBasis -= menge;
 
-                  bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.Liefertermin);
+                  bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.LieferterminLoaded(man));
 
                   menge = 0;
                }
@@ -354,7 +354,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
                   belVerursacher.Menge -= verItem.MengeLagerValue;
                   belVerursacher.MengeBasis -= verItem.MengeBasisValue;
 
-                  bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, verItem.MengeBasisValue, belPos.Liefertermin);
+                  bestList.PushProducibleMenge(belPos.Artikelnummer, belPos.AuspraegungsHandle, verItem.MengeBasisValue, belPos.LieferterminLoaded(man));
 
                   menge -= verItem.MengeBasisValue;
                }
@@ -366,7 +366,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.BusinessLogic
             }
             // Anything not covered by production orders was reserved stock and becomes available
             // again.
-            if (menge > 0) bestList.PushAvailableBestand(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.Liefertermin);
+            if (menge > 0) bestList.PushAvailableBestand(belPos.Artikelnummer, belPos.AuspraegungsHandle, menge, belPos.LieferterminLoaded(man));
          }
       }
 
