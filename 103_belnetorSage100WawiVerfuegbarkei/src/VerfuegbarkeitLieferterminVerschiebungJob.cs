@@ -28,9 +28,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Jobs
         {
             // Write mode makes the lock exclusive. The whole manager run happens inside it, so the
             // lock is released only after Execute returns or throws.
-            using (Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten,
+            using (var sem = Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten,
                                                                 SemaphoreLockMode.Write))
             {
+                if (sem.Failed) return;
+
                 var verfuegbarkeitLieferterminVerschiebungManager =
                     new VerfuegbarkeitLieferterminVerschiebungManager(Mandant,Message);
                 verfuegbarkeitLieferterminVerschiebungManager.Execute();

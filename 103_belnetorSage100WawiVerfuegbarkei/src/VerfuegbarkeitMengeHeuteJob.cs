@@ -27,9 +27,11 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.Jobs
 
             // Write mode makes the lock exclusive. The recalculation runs entirely inside it and
             // the lock is released when the manager finishes or throws.
-            using (Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten,
+            using (var sem = Mandant.MultiUserServiceMain.AquireSemaphore(SemphoreAutoverarbeiten,
                                                                 SemaphoreLockMode.Write))
             {
+                if (sem.Failed) return;
+
                 #region Verfuegbarkeit
 
                 var verfuegbarkeitMengeHeuteManager = new VerfuegbarkeitMengeHeuteManager(Mandant,Message);
