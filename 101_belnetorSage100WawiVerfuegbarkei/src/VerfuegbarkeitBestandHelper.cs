@@ -56,8 +56,9 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit
             decimal bestand = 0;
             if (artikelStructure.StuecklistenTyp != Stuecklistentyp.KITTING)
             {
-                // Sums available stock across all storage locations returned for the article.
-                bestand = abd.GetLagerbestand(Mandant, artikelStructure, false, null, null).Sum(a => a.AvailableBestand);
+                // The rows are a running total by transport time, so the last row holds the stock of
+                // all storage locations returned for the article.
+                bestand = abd.GetLagerbestand(Mandant, artikelStructure, false, null, null).Select(a => a.AvailableBestand).LastOrDefault();
                 bestandsverlauf[0].Bestand = bestand;
 
                 var dispoVerlauf = abd.GetDispoVerlauf(Mandant, artikelStructure, 0);
