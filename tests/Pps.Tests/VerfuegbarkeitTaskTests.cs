@@ -83,6 +83,38 @@ namespace Pps.Tests
             Assert.Equal(1, TestHost.Scalar<int>(db, "select count(*) from tAbaVerfuegbarkeitLieferterminProtokoll where BelPosID = 301"));
         }
 
+        // Stock of three warehouses with transport times 0, 1 and 2 working days (40, 5, 3 pieces) is one running
+        // total 40, 45, 48: from D(4) on 48 - 51 = -3 is the lowest point, D(10) ends at 17 (summing the totals again gave 88).
+        [Fact]
+        public void MengeHeute_StockOfThreeTransportTimes()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var man = TestHost.Open(db))
+                man.MainDevice.Execute("insert into ELBELORLagerorte (Lagerkennung, Mandant, Bezeichnung, IstSperrlager, USER_VerfuegbarkeitTransportzeit, USER_BeruecksichtigungInVerfuegbarkeit) values ('L2', 1, 'Aussenlager', 0, 1, -1), ('L3', 1, 'Fernlager', 0, 2, -1);"
+                    + " insert into ELBELORLagerplaetze (PlatzID, Mandant, Lagerkennung, Kurzbezeichnung, IstGesperrt) values (2, 1, 'L2', 'L2-01', 0), (3, 1, 'L3', 'L3-01', 0);"
+                    + " insert into ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) values (1, 2, 2, 'A-100', 0, 5), (1, 3, 3, 'A-100', 0, 3)");
+            RunTask(db, "VerarbeitungVerfuegbarkeitMengeHeute");
+            Assert.Equal($"{D(10):MM-dd}=17", Verlauf(db).Last());
+            Assert.Equal(-3m, TestHost.Scalar<decimal>(db, "select USER_MengeVerfuegbarHeute from ELBELORArtikelVarianten where Artikelnummer = 'A-100'"));
+        }
+
+        // Order 5002 holds two short lines of A-100 on D(4) (36 and 30 pieces, 25 available); with 50 pieces coming on D(10)
+        // both lines move there, not only the first line of the order.
+        [Fact]
+        public void LieferterminVerschiebung_MovesEveryShortLineOfAnOrder()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var man = TestHost.Open(db))
+                man.MainDevice.Execute("insert into ELBELORVKVorgaengePositionen (Mandant, VorID, VorPosID, GGErfuellt, PosType, Artikelnummer, AuspraegungID, GGBestellt, GGGeliefert, GGRetour, GGBerechnet) values (1, 2, 32, 0, 1, 'A-100', 0, 30, 0, 0, 0);"
+                    + " insert into ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, VorPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, Liefertermin)"
+                    + " values (1, 3, 302, 32, '2', 1, 'A-100', 0, 'Schraube M8', 'Stk', 30, 30, 0.5, 15, DATEADD(day, 4, CAST(GETDATE() AS date)));"
+                    + " insert into ELBELORDispoArtikel (Mandant, Artikelnummer, AuspraegungID, BelPosID, VorPosID, Type, Liefertermin, Menge) values (1, 'A-100', 0, 302, 32, 0, DATEADD(day, 4, CAST(GETDATE() AS date)), -30);"
+                    + " update ELBELORDispoArtikel set Menge = 50 where BelPosID = 901");
+            RunTask(db, "VerarbeitungVerfuegbarkeitLieferterminVerschiebung");
+            Assert.Equal(D(10), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 301"));
+            Assert.Equal(D(10), TestHost.Scalar<DateTime>(db, "select Liefertermin from ELBELORVKBelegePositionen where BelPosID = 302"));
+        }
+
         // Grace days (property 250204102, working days) delay receipts only: 2 days move the purchase order from D(10)
         // to 2 working days (Monday to Friday) later; a warehouse not flagged for availability adds no stock.
         [Fact]
