@@ -71,6 +71,18 @@ namespace Pps.Tests
             Assert.Equal(0, TestHost.Scalar<int>(db, "select count(*) from abaVwVorbestellbelegeOhneBestellbelege"));
         }
 
+        // Another run holds the batch lock of the pre-order processing: this run leaves pre-order 7001 alone.
+        [Fact]
+        public void Vorbestellbelege_StopsWhileAnotherRunHoldsTheLock()
+        {
+            var db = TestHost.NewFile(Seeds);
+            using (var other = TestHost.Open(db))
+            using (other.MultiUserServiceMain.AquireSemaphore(belnetor.Sage100.Wawi.Verfuegbarkeit.Jobs.VerarbeitungVorbestellbelegeJob.SemphoreAutoverarbeiten,
+                       Renlarex.Core.MultiUser.SemaphoreLockMode.Write))
+                RunTask(db, "VerarbeitungVorbestellbelege");
+            Assert.Equal(0, TestHost.Scalar<int>(db, "select count(*) from ELBELORVKBelege where ReferenzBelID = 4"));
+        }
+
         // Status 0 (Vorbereitet, property 250204132): the shift is only written to the protocol, the documents stay.
         [Fact]
         public void LieferterminVerschiebung_Vorbereitet_OnlyProtocol()
