@@ -17,7 +17,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
     {
         private const String Table = "abaZusatzkostenKonto";
         private const String Clause = "ID = @ID";
-        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKontoItem(), Table);
+        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKontoItem(), Table, null, "ID");
         private static readonly String SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenKontoItem(), Table, Clause);
         /// <summary>
         /// Only active rows of the client are returned; a KtoGruppe or Kto of '*' in a row matches
