@@ -18,7 +18,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
     {
         private const String Table = "abaZusatzkostenKontoArtikel";
         private const String Clause = "ID = @ID";
-        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKontoArtikelItem(), Table);
+        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKontoArtikelItem(), Table, null, "ID");
         private static readonly String SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenKontoArtikelItem(), Table, Clause);
         /// <summary>
         /// Only active rows of the given client and account are listed; Aktiv = -1 is the value
