@@ -17,7 +17,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
     {
         private const String Table = "abaZusatzkostenKreditorZonen";
         private const String Clause = "ID = @ID";
-        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKreditorZonenItem(), Table);
+        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKreditorZonenItem(), Table, null, "ID");
         private static readonly String SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenKreditorZonenItem(), Table, Clause);
         /// <summary>
         /// Zones stored with Kreditor '*' apply to every supplier and are returned with the
