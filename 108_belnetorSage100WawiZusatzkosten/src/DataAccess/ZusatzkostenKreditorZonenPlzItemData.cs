@@ -17,7 +17,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
     {
         private const String Table = "abaZusatzkostenKreditorZonenPlz";
         private const String Clause = "ID = @ID";
-        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKreditorZonenPlzItem(), Table);
+        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKreditorZonenPlzItem(), Table, null, "ID");
         private static readonly String SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenKreditorZonenPlzItem(), Table, Clause);
         /// <summary>
         /// Builds the same query as GetSelectPlzBis but also returns all columns of the postal code
