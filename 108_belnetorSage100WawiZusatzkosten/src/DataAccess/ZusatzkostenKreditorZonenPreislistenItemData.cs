@@ -17,7 +17,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.DataAccess
     {
         private const String Table = "abaZusatzkostenKreditorZonenPreislisten";
         private const String Clause = "ID = @ID";
-        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKreditorZonenPreislistenItem(), Table);
+        private static readonly String InsertStatement = SqlBuilder.GetSqlInsertString(new ZusatzkostenKreditorZonenPreislistenItem(), Table, null, "ID");
         private static readonly String SelectStatement = SqlBuilder.GetSqlSelectString(new ZusatzkostenKreditorZonenPreislistenItem(), Table, Clause);
         private static readonly String UpdateStatement = SqlBuilder.GetSqlUpdateString(new ZusatzkostenKreditorZonenPreislistenItem(), Table, Clause, "ID", false);
         private static readonly String DeleteStatement = "DELETE FROM " + Table + " WHERE ID = @ID";
