@@ -402,7 +402,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
                 foreach (ZusatzkostenItem zk in Items)
                     zk.Dispose();
 
-                Items.Clear();
+                Clear();
             }
 
             _disposed = true;
