@@ -383,7 +383,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
 				{
 					sub.Dispose();
 				}
-				Items.Clear();
+				base.Clear();
 
 				_parentZusatzkostenItem = null;
 			}
