@@ -1027,7 +1027,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities
 		/// so wird das ZusatzkostenSplitTan in der EvoS100-Fehlermeldung.log angezeigt
 		/// </summary>
 		/// <returns></returns>
-		public new string ToString()
+		public override string ToString()
 		{
 			string vdStr =
 				string.Format(
