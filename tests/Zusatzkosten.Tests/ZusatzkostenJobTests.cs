@@ -334,6 +334,26 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-04: the accruals' FiBu booking of the goods receipt (dated 2026-12-15) goes into a session of its own date, not
+        // into an open session of the same user and name dated later in the period.
+        [Fact]
+        public void CreateRueckstellungen_BooksIntoSessionOfItsDate()
+        {
+            var db = NewDatabase();
+            HostSession.Seed(db, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "zk-rueckstellung.sql") });
+            using (var man = HostSession.Open(db))
+            {
+                var spaeter = new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Sitzung(man).GetNewHandle(2026012, "Zusatzkostenmanager", new DateTime(2026, 12, 28),
+                    man.GetStandardJournal(true, false), 0, man.PropertyManager.PropertiesAllUsers.BenutzernameBuchungenWarenwirtschaft, true);
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                BelegZusatzkostenHelper.CreateRueckstellungen(man, beleg);
+                var c = man.MainDevice.RealConnection;
+                var tan = c.QuerySingle<int>("SELECT FibuTan FROM abaZusatzkostenRueckstellungsBuchungen WHERE BelID = 2");
+                Assert.NotEqual(spaeter, c.QuerySingle<int>("SELECT SitzungsHandle FROM ELBELORBuchungserfassung WHERE Tan = @tan", new { tan }));
+            }
+        }
+
         /// <summary>The company of zk-rueckstellung.sql with the freight accrual of EK 2 formed, and the carrier K200's invoice
         /// booked against it (3800 to K200, 24.00) with its dissolution entered, as the booking entry does it: a capture
         /// id on the booking, the carrier's open accruals read, the whole 24.00 dissolved (OP written off) into the capture
