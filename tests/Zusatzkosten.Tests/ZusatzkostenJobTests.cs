@@ -120,6 +120,27 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-01 price finding by shipping method and delivery terms: the zone's only price list, without a start date, gives
+        // the freight its tier price on recalculating.
+        [Fact]
+        public void BelegRecalculate_TakesUndatedZonePriceList()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var c = man.MainDevice.RealConnection;
+                c.Execute("UPDATE abaZusatzkostenArten SET Preisfindung = 2 WHERE Kostenart = 'FRACHT'");
+                c.Execute("UPDATE abaEKBelegeZusatzkosten SET Preisfindung = 2, IstGesamtBetragManuell = 0 WHERE BelID = 2 AND Kostenart = 'FRACHT'");
+                c.Execute("INSERT INTO abaZusatzkostenKreditorZonen (ID, Mandant, Kreditor, Zone, Bezeichnung, Gruppe) VALUES (1, 1, '*', 'Z1', 'Zone 1', 'G')");
+                c.Execute("INSERT INTO abaZusatzkostenKreditorZonenPlz (ID, Mandant, ZonenID, Land, PlzVon) VALUES (1, 1, 1, '*', '*')");
+                c.Execute("INSERT INTO abaZusatzkostenKreditorZonenPreislisten (ID, Mandant, ZonenID, Bezeichnung, Gruppe, GueltigVon, Preiseinheit) VALUES (1, 1, 1, 'Fracht', 'G', NULL, 1)");
+                c.Execute("INSERT INTO abaZusatzkostenKreditorZonenPreislistenPos (ID, Mandant, PreislistenID, Kostenart, AbMenge, Einzelpreis) VALUES (1, 1, 1, 'FRACHT', 0, 0.5)");
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegRecalculate, beleg)));
+                Assert.Equal(0.5m, BasicFunctions.GetBelegZusatzkosten(man, beleg).Single(k => k.Kostenart == "FRACHT").Betrag);
+            }
+        }
+
         // ZK-03: deleting the document deletes its additional costs and their split (host runner, garritix BelegDelete).
         [Fact]
         public void BelegDelete_DeletesCostsAndSplit()
