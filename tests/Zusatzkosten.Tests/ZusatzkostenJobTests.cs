@@ -448,5 +448,49 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(1, c.QueryFirst<int>("SELECT COUNT(*) FROM tAbaZusatzkostenRueckstellungen WHERE BuchungserfassungTan = @tan2 AND ZusatzkostenErfassungID = @id", new { tan2, id = ids[1] }));
             }
         }
+
+        // ZK-04: reversing the carrier's booking that dissolved two of its accrual items (EK 2's freight 24.00 and an item
+        // WE-99 of 10.00) enters each reversed dissolution under its own item.
+        [Fact]
+        public void TransaktionReverse_KeepsEachItemsDissolution()
+        {
+            var db = NewDatabase();
+            HostSession.Seed(db, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "zk-rueckstellung.sql") });
+            int tan, tan2;
+            using (var man = HostSession.Open(db))
+            {
+                var beleg = GoodsReceipt(man);
+                Assert.True(GarritixDefinitionManager.Fire(new GarritixContextBeleg(man, L.BelegLoad, beleg)));
+                BelegZusatzkostenHelper.CreateRueckstellungen(man, beleg);
+                var c = man.MainDevice.RealConnection;
+                c.Execute("INSERT INTO abaZusatzkostenRueckstellungen (Mandant, Kreditor, RueckstellungsOP, SRueckstellungsbetrag, SAufloesungsbetrag, IstAusgebucht) VALUES (1, 'K200', 'WE-99', 10, 0, 0)");
+                c.Execute("INSERT INTO abaZusatzkostenRueckstellungsBuchungen (Mandant, Kreditor, RueckstellungsOpID, Konto, Gegenkonto, FibuTan, ReferenzID, IstRueckstellung, IstAufloesung, IstStorniert, IstOpAusbuchung, Buchungsbetrag, Buchungsdatum)"
+                    + " SELECT Mandant, Kreditor, (SELECT ID FROM abaZusatzkostenRueckstellungen WHERE RueckstellungsOP = 'WE-99'), Konto, Gegenkonto, FibuTan, 0, -1, 0, 0, 0, 10, Buchungsdatum FROM abaZusatzkostenRueckstellungsBuchungen WHERE BelID = 2");
+                var ta = new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man);
+                ta.AddNew();
+                ta.Buchung.KontoSoll.Kontonummer = "3800";
+                ta.Buchung.KontoHaben.Kontonummer = "K200";
+                ta.Buchung.BuchungsBetrag = 34m;
+                ta.Buchung.BelegDatum = ta.Buchung.BuchungsDatum = new DateTime(2026, 12, 20);
+                ta.Buchung.Periode = 2026012;
+                var mgr = BasicFunctions.GetBuchungsManager(man, ta.Buchung);
+                mgr.CreateBuchungsErfassungsId();
+                mgr.ReadKreditorRueckstellungen(false);
+                Assert.Equal(2, mgr.ZkRueckstellungenOp.Count);
+                foreach (var op in mgr.ZkRueckstellungenOp.ToList())
+                    mgr.CreateAufloesungsBuchungen(op.Id, op.SRueckstellungsbetrag, new DateTime(2026, 12, 20), true);
+                tan = ta.Update(true);
+                mgr.SaveAufloesungsbuchungenToBuchungserfassung(tan);
+                // the dissolutions carry the booking's Tan as the licensed after-save gives it them
+                c.Execute("UPDATE tAbaZusatzkostenRueckstellungsBuchungen SET FibuTan = @tan WHERE BuchungserfassungTan = @tan AND IstAufloesung <> 0", new { tan });
+                tan2 = new Renlarex.OfficeLine.Pelriro.Buchungsautomat.Transaktion(man).Reverse(tan, 0, 2026012, 1, new DateTime(2026, 12, 21), new DateTime(2026, 12, 21), "S1");
+            }
+            Assert.Equal(0, Run(db, "garritix", "TransaktionReverse", "Tan=" + tan, "Tan2=" + tan2));
+            using (var man = HostSession.Open(db))
+            {
+                var c = man.MainDevice.RealConnection;
+                Assert.Equal(2, c.QueryFirst<int>("SELECT COUNT(DISTINCT RueckstellungsOpID) FROM tAbaZusatzkostenRueckstellungsBuchungen WHERE BuchungserfassungTan = @tan2 AND IstAufloesung <> 0", new { tan2 }));
+            }
+        }
     }
 }
