@@ -33,6 +33,19 @@ namespace Waage.Tests
         }
 
         [Fact]
+        public void Weight_taken_away_is_logged_with_the_corrected_net_and_its_log_id()
+        {
+            using (var rig = new ScaleRig("rhewa", ScaleRig.Rhewa, 12m))
+            {
+                var first = rig.Waage.Wiegen(false, 0, null, null, 0, 0);
+                rig.Scale.Load = 9.5m;
+                var taken = rig.Waage.Wiegen(false, first.GewichtLesenReply.ProtokollId, null, null, 0, 0);
+                Assert.Equal(2, taken.GewichtLesenReply.ProtokollId);
+                Assert.Equal(2.5m, Convert.ToDecimal(rig.Scalar("SELECT Nettogewicht FROM abaWaageProtokoll WHERE ProtokollId = 2")));
+            }
+        }
+
+        [Fact]
         public void Zuwiegen_tares_the_new_gross()
         {
             using (var rig = new ScaleRig("rhewa", ScaleRig.Rhewa, 5m))
