@@ -94,5 +94,17 @@ namespace Waage.Tests
                 Assert.Equal(3, rig.Scale.Received.Count);
             }
         }
+
+        [Fact]
+        public async System.Threading.Tasks.Task A_kxs_scale_that_connects_but_never_answers_gives_a_timeout_error()
+        {
+            using (var rig = new ScaleRig("kxs", ScaleRig.KernKxs, 1m))
+            {
+                rig.Scale.Silent = true;
+                var read = System.Threading.Tasks.Task.Run(() => rig.Waage.WiegenInBewegung());
+                Assert.Same(read, await System.Threading.Tasks.Task.WhenAny(read, System.Threading.Tasks.Task.Delay(15000)));
+                Assert.Equal("Timeout.", (await read).Message);
+            }
+        }
     }
 }
