@@ -92,33 +92,38 @@ public class WaageProviderFactory
             connClosed = true;
         }
 
-        using (IDataReader reader = cmd.ExecuteReader())
+        try
         {
-            if (reader.Read())
+            using (IDataReader reader = cmd.ExecuteReader())
             {
-                if (!reader.IsDBNull(reader.GetOrdinal("ProviderName")))
-                    providerName = reader.GetString(reader.GetOrdinal("ProviderName"));
-                if (!reader.IsDBNull(reader.GetOrdinal("ConnectionString")))
-                    connectionString = reader.GetString(reader.GetOrdinal("ConnectionString"));
-                if (!reader.IsDBNull(reader.GetOrdinal("Waage")))
-                    waage = reader.GetString(reader.GetOrdinal("Waage"));
-                if (!reader.IsDBNull(reader.GetOrdinal("MaxGewicht")))
-                    maxGew = reader.GetDecimal(reader.GetOrdinal("MaxGewicht"));
-                if (!reader.IsDBNull(reader.GetOrdinal("MitMemo")))
-                    memo = (reader.GetInt16(reader.GetOrdinal("MitMemo")) == -1);
-                if (!reader.IsDBNull(reader.GetOrdinal("MitEtikett")))
-                    etikett = (reader.GetInt16(reader.GetOrdinal("MitEtikett")) == -1);
-                if (!reader.IsDBNull(reader.GetOrdinal("Masseeinheit")))
-                    masseneinheit = reader.GetString(reader.GetOrdinal("Masseeinheit"));
-                if (!reader.IsDBNull(reader.GetOrdinal("Decimalstellen")))
-                    decimalstellen = reader.GetInt16(reader.GetOrdinal("Decimalstellen"));
-                if (!reader.IsDBNull(reader.GetOrdinal("TransferPath")))
-                    transferPath = reader.GetString(reader.GetOrdinal("TransferPath"));
+                if (reader.Read())
+                {
+                    if (!reader.IsDBNull(reader.GetOrdinal("ProviderName")))
+                        providerName = reader.GetString(reader.GetOrdinal("ProviderName"));
+                    if (!reader.IsDBNull(reader.GetOrdinal("ConnectionString")))
+                        connectionString = reader.GetString(reader.GetOrdinal("ConnectionString"));
+                    if (!reader.IsDBNull(reader.GetOrdinal("Waage")))
+                        waage = reader.GetString(reader.GetOrdinal("Waage"));
+                    if (!reader.IsDBNull(reader.GetOrdinal("MaxGewicht")))
+                        maxGew = reader.GetDecimal(reader.GetOrdinal("MaxGewicht"));
+                    if (!reader.IsDBNull(reader.GetOrdinal("MitMemo")))
+                        memo = (reader.GetInt16(reader.GetOrdinal("MitMemo")) == -1);
+                    if (!reader.IsDBNull(reader.GetOrdinal("MitEtikett")))
+                        etikett = (reader.GetInt16(reader.GetOrdinal("MitEtikett")) == -1);
+                    if (!reader.IsDBNull(reader.GetOrdinal("Masseeinheit")))
+                        masseneinheit = reader.GetString(reader.GetOrdinal("Masseeinheit"));
+                    if (!reader.IsDBNull(reader.GetOrdinal("Decimalstellen")))
+                        decimalstellen = reader.GetInt16(reader.GetOrdinal("Decimalstellen"));
+                    if (!reader.IsDBNull(reader.GetOrdinal("TransferPath")))
+                        transferPath = reader.GetString(reader.GetOrdinal("TransferPath"));
+                }
             }
         }
-
-        if (connClosed)
-            conn.Close();
+        finally
+        {
+            if (connClosed)
+                conn.Close();
+        }
 
         // A missing row and a row without a connection string give the same "not found" error.
         if (string.IsNullOrEmpty(connectionString))
@@ -171,18 +176,23 @@ public class WaageProviderFactory
             connClosed = true;
         }
 
-        using (IDataReader reader = cmd.ExecuteReader())
+        try
         {
-            while (reader.Read())
+            using (IDataReader reader = cmd.ExecuteReader())
             {
+                while (reader.Read())
                 {
-                    waagen.Add(reader.GetInt32(reader.GetOrdinal("WaageId")), reader.GetString(reader.GetOrdinal("Waage")));
+                    {
+                        waagen.Add(reader.GetInt32(reader.GetOrdinal("WaageId")), reader.GetString(reader.GetOrdinal("Waage")));
+                    }
                 }
             }
         }
-
-        if (connClosed)
-            conn.Close();
+        finally
+        {
+            if (connClosed)
+                conn.Close();
+        }
         return waagen;
     }
 
@@ -205,17 +215,22 @@ public class WaageProviderFactory
             connClosed = true;
         }
 
-        using (IDataReader reader = cmd.ExecuteReader())
+        try
         {
-            if (reader.Read())
+            using (IDataReader reader = cmd.ExecuteReader())
             {
-                if (!reader.IsDBNull(reader.GetOrdinal("ConnectionString")))
-                    connectionString = reader.GetString(reader.GetOrdinal("ConnectionString"));
+                if (reader.Read())
+                {
+                    if (!reader.IsDBNull(reader.GetOrdinal("ConnectionString")))
+                        connectionString = reader.GetString(reader.GetOrdinal("ConnectionString"));
+                }
             }
         }
-
-        if (connClosed)
-            conn.Close();
+        finally
+        {
+            if (connClosed)
+                conn.Close();
+        }
 
         if (string.IsNullOrEmpty(connectionString))
             throw new Exception(String.Format(Resource1.ErrWaageNotFound, waageId));
