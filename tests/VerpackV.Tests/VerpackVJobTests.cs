@@ -58,6 +58,28 @@ namespace VerpackV.Tests
             }
         }
 
+        // An article that opts out of the statistic leaves the document's other positions queued.
+        [Fact]
+        public void BelegEditierenVK_queues_the_other_positions_of_an_opted_out_article()
+        {
+            var file = VpvDatabase.NewFile();
+            using (var man = VpvDatabase.Open(file))
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("DELETE FROM abaVerpackVerordnungRecalc");
+                conn.Execute("UPDATE ELBELORArtikel SET USER_OhneVerpackungStatistikmengen = -1 WHERE Artikelnummer = 'VPV-100'");
+                conn.Execute("INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Matchcode, Bezeichnung1, Basismengeneinheit) VALUES (1, 'VPV-101', 'VPV', 'Zweiter Artikel', 'Stk')");
+                conn.Execute("INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Position, Positionstyp, Artikelnummer, AuspraegungID, Bezeichnung1, Mengeneinheit, Menge, MengeBasis, Einzelpreis, Gesamtpreis, GesamtpreisInternEW) " +
+                             "VALUES (1, 9001, 9102, 2, 1, 'VPV-101', 0, 'Zweiter Artikel', 'Stk', 5, 5, 1, 5, 5)");
+            }
+
+            Assert.Equal(0, RenlarexHost.Program.Main(new[] { "--db", file, "--plugin", Bin("belnetor.Sage100.Wawi.VerpackVerordnung.dll"),
+                                                              "garritix", "BelegEditierenVK", "BelID=9001" }));
+
+            using (var man = VpvDatabase.Open(file))
+                Assert.Equal("VPV-101", man.MainDevice.RealConnection().QuerySingle<string>("SELECT Artikelnummer FROM abaVerpackVerordnungRecalc"));
+        }
+
         // VPV-02: macro HistorieRefresh (no direct refresh) rebuilds the queue of the chosen months from the documents of
         // the company's packaging document types.
         [Fact]
@@ -174,6 +196,12 @@ namespace VerpackV.Tests
                 conn.Execute("UPDATE ELBELORMandanten SET Wert = 'VFA' WHERE Eigenschaft = 250207104");
                 RunMacro(man, new HistorieRefresh(), Refresh("1", false));
                 Assert.Equal(0, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc"));
+
+                conn.Execute("UPDATE ELBELORMandanten SET Wert = 'VFA, VRE' WHERE Eigenschaft = 250207104");
+                RunMacro(man, new HistorieRefresh(), Refresh("1", false));
+                Assert.Equal(1, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc"));
+                conn.Execute("UPDATE ELBELORMandanten SET Wert = 'VFA' WHERE Eigenschaft = 250207104");
+                RunMacro(man, new HistorieRefresh(), Refresh("1", false));
 
                 new VerpackVerordnungRecalcManager(man).RestoreRecalcItems(new[] { 2026001 }, null, 0, 4100, 2026);
                 Assert.Equal(0, conn.QuerySingle<int>("SELECT COUNT(*) FROM abaVerpackVerordnungRecalc"));
