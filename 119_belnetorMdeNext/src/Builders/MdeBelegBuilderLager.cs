@@ -160,6 +160,7 @@ namespace belnetor.Mde.Next.Builders
                 .GetSollBeleg(sollBelegItem.SessionID, sollBelegItem.MachineID, sollBelegItem.MdeBelID);
 
             if (sollBeleg == null) return false;
+            SollBeleg = sollBeleg;
 
             foreach (var pos in SollBeleg.Positionen) {
                 // Positions without a storage location take their origin location, so a zero
