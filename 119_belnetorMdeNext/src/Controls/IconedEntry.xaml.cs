@@ -177,10 +177,11 @@ namespace belnetor.Mde.Next.Controls
                 else
                 {
                     // On other platforms the command runs at once, and the flag is released as
-                    // soon as Execute returns.
+                    // soon as Execute returns. A re-entrant call returns before the try, so it
+                    // does not release the flag of the call still running.
+                    if (_insubmit) return;
                     try
                     {
-                        if (_insubmit) return;
                         _insubmit = true; 
                         SubmitCommand?.Execute(null);
                     }

@@ -427,13 +427,13 @@ namespace belnetor.Mde.Next.Controls
             // finally, so an exception from SubmitCommand does not leave submit blocked.
             SubmitWraperCommand = new Command(() =>
             {
+                if (_insubmit)
+                {
+                    return;
+                }
+
                 try
                 {
-                    if (_insubmit)
-                    {
-                        return;
-                    }
-
                     _insubmit = true;
 
                     // The caller's command runs before Date is taken from Text, so it sees the old

@@ -414,12 +414,12 @@ namespace belnetor.Mde.Next.Controls
             
             SubmitWraperCommand = new Command(() =>
             {
+                // The flag stops re-entry: setting Time below raises property changes that can
+                // lead back into this command, and without the guard one submit could run
+                // SubmitCommand repeatedly.
+                if (_insubmit) return;
                 try
                 {
-                    // The flag stops re-entry: setting Time below raises property changes that can
-                    // lead back into this command, and without the guard one submit could run
-                    // SubmitCommand repeatedly.
-                    if (_insubmit) return;
                     _insubmit = true;
                     // TimeSpan.TryParse uses the current culture and accepts forms such as "7:05"
                     // or "07:05:30". If parsing fails, Time keeps its previous value but
