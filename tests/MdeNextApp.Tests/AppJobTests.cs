@@ -116,6 +116,17 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public void ColliCountOfTwoAndAHalfPackagesIsThree()
+        {
+            // 10 pieces a carton: 25 pieces are 2.5 cartons, three packages
+            var artikel = new ArtikelItem { Artikelnummer = "A-100", Basismengeneinheit = "Stk", Verkaufsmengeneinheit = "Krt", UmrechnungsfaktorVK = 10 };
+            artikel.UserDefinedFields.Add(new UserDefinedField { Field = "USER_MengeArtColli", Type = UserDefinedFieldTypEnum.Short, Value = (short)ArtikelMengenart.Verkauf });
+            var colli = new MengenCalculatorColli(null, new MdeBelegPosition { ArtikelItem = artikel });
+
+            Assert.Equal(3m, colli.GetMenge(25));
+        }
+
+        [Fact]
         public void BuilderFactoryDispatchesOnTheDocumentTypesFlags()
         {
             // the factory is internal to the app: called as the document-type page calls it
