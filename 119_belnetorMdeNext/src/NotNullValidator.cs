@@ -5,7 +5,7 @@ namespace belnetor.Mde.Next
     public class NotNullValidator : IValidationRule
     {
         /// <summary>
-        /// Message shown when no custom one is set or after a failed check.
+        /// Message shown when no custom one is set.
         /// </summary>
         private readonly string defaultMessage = AppResources.ErrorValueNotNull;
 
@@ -21,8 +21,6 @@ namespace belnetor.Mde.Next
             // Whitespace-only text counts as missing.
             if (value == null || string.IsNullOrWhiteSpace(value.ToString()))
             {
-                // A failure overwrites any custom message with the default.
-                ValidationMessage = defaultMessage;
                 return false;
             }
 

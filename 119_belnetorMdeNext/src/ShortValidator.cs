@@ -33,7 +33,6 @@ namespace belnetor.Mde.Next
                 NumberFormatInfo.InvariantInfo,
                 out short result))
             {
-                ValidationMessage = defaultMessage;
                 return false;
             }
 
