@@ -25,7 +25,7 @@ namespace belnetor.Mde.Next.Services
                 var query = $"?bereich={WebUtility.UrlEncode(bereich)}&page={page}&pagesize={pagesize}&search={WebUtility.UrlEncode(search)}";
                 string endPoint = SettingsService.Host + "/api/vorgang/search/" + SettingsService.SelectedConnection.Name + query;
                 // The third argument is true only for pages after the first.
-                return await HttpRequestProvider.GetAsync<SearchResult<VorgangItem>>(endPoint, "", page > 0);				
+                return await HttpRequestProvider.GetAsync<SearchResult<VorgangItem>>(endPoint, "", page > 1);				
             }
             catch (Exception ex)
             {
