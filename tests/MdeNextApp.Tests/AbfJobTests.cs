@@ -91,6 +91,36 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task PickingMoreThanTheUnreservedStockIsShownAsAWarning()
+        {
+            // 18 of the 20 pieces on ABF-01 are reserved for another order; type AVK warns (property 10008 = 1)
+            using var server = app.Server();
+            server.Execute("INSERT INTO abaReservierungen (Mandant, Type, BelID, BelPosID, PlatzID, Artikelnummer, AuspraegungID, MengeBasis, ReservierungWirkung, IstGeloescht, IstTemporaer) "
+                + "VALUES (1, 0, 9699, 1, 9601, 'ABF-1', 0, 18, 1, 0, 0)");
+            try
+            {
+                await app.OpenByKennzeichen("AVK");
+                var vorgang = (VorgangViewModel)(await app.WaitFor<VorgangSelectPage>()).BindingContext;
+                vorgang.VorgangCaption = "9602";
+                await vorgang.SetCommand.ExecuteAsync();
+                await vorgang.ApplyCommand.ExecuteAsync();
+                var messages = VisualElementExtension.Messages;
+                var before = messages.Count;
+                await app.CapturePosition("ABF-01", "ABF-1", "3");
+                Assert.Contains(messages.Skip(before), m => m.Text.StartsWith("Fehler: Menge ist größer als Lagerbestand und Reservierung"));
+
+                app.Top.SendBackButtonPressed();   // the capture is given up
+                await AppFixture.ConfirmYes();
+                await app.WaitFor<BelegartPage>();
+                await Task.Delay(500);
+            }
+            finally
+            {
+                server.Execute("delete from abaReservierungen where BelID = 9699");
+            }
+        }
+
+        [Fact]
         public async Task CancellingACaptureReleasesTheTargetDocumentAndDropsItsScannedPositions()
         {
             await OpenTargetDocument9603();
