@@ -238,10 +238,10 @@ namespace belnetor.Mde.Next.ViewModels
 
             SelectLagerPlatzCommand = new AsyncCommand(async () =>
             {
+                if (IsBusy) return;
+                IsBusy = true;
                 try
                 {
-                    if (IsBusy) return;
-                    IsBusy = true;
                     // Opens the location search list with no filter; the chosen item, or the
                     // result of a cancelled search, replaces LpItem.
                     var result = await new LagerplatzDataProvider(Navigation).SearchAsync(1, 1000, null, true);
@@ -262,6 +262,7 @@ namespace belnetor.Mde.Next.ViewModels
 
             SetLagerplatzCommand = new AsyncCommand(async () =>
             {
+                if (IsBusy) return;
                 try
                 {
                     //Fix für den Fall, dass eine ungültige Eingabe im Textfeld steht aber das alte Ergebnis noch vorhanden ist
@@ -275,7 +276,6 @@ namespace belnetor.Mde.Next.ViewModels
                     }
 
 
-                    if (IsBusy) return;
                     IsBusy = true;
 
                     if (LpItem == null)
@@ -311,10 +311,10 @@ namespace belnetor.Mde.Next.ViewModels
 
             SubmitLagerplatzCommand = new AsyncCommand(async () =>
             {
+                if (IsBusy) return;
+                IsBusy = true;
                 try
                 {
-                    if (IsBusy) return;
-                    IsBusy = true;
 
                     var response = await _mdeBuilder.ProcessUserInputEvent(BelegartenUserInputEvents.UserInputExtraLagerplatz, Kurzbezeichnung, _mdePos);
 
