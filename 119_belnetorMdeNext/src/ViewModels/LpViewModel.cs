@@ -246,6 +246,7 @@ namespace belnetor.Mde.Next.ViewModels
                     // result of a cancelled search, replaces LpItem.
                     var result = await new LagerplatzDataProvider(Navigation).SearchAsync(1, 1000, null, true);
                     LpItem = result;
+                    PalettenItem = null;
                     // With auto-confirm enabled, a picked location is submitted at once instead of
                     // waiting for the worker.
                     await EmpfaengerAutoBestaetigen();
