@@ -196,7 +196,7 @@ namespace belnetor.Mde.Next.ViewModels
                                 // of its EANs. The article number and EAN comparisons ignore case.
                                 if ((palItem.PalKey == ScannerInput || palItem.PalKey.StartsWith(ScannerInput + ":") || (!string.IsNullOrWhiteSpace(palItem.Artikelnummer) && palItem.Artikelnummer.ToLower() == ScannerInput.ToLower()) || palItem.EANNummern.Exists(a => a.ToLower() == ScannerInput.ToLower())) && await mdeBuilder.ValidateEvent(BelegartenSubmitEvents.SubmitVeAuswahlFilter, ScannerInput) == true)
                                 {
-                                    palItem.Selected = _multiSelect;
+                                    palItem.Selected = true;
                                     palItem.SortIndexSelected = PalettenList.Any() ? PalettenList.Max(a => a.SortIndexSelected) + 1 : 1;
                                 }
                             }
