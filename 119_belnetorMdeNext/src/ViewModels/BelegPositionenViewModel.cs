@@ -241,12 +241,12 @@ namespace belnetor.Mde.Next.ViewModels
 
         async Task doItemSelected()
         {
+            // This guards against a second tap while the page is popping, which would
+            // otherwise set the completion source twice. The finally block resets the flag
+            // once this tap ends.
+            if (_itemSelected) return;
             try
             {
-                // This guards against a second tap while the page is popping, which would
-                // otherwise set the completion source twice. The finally block always resets the
-                // flag.
-                if (_itemSelected) return;
                 if (SelectedObject == null) return;
 
                 _itemSelected = true;
