@@ -136,7 +136,7 @@ namespace belnetor.Mde.Next.ViewModels
             set { OnPropertyChanged(nameof(Progress)); }
         }
 
-        public bool MdeUserHandModeRight { get => SettingsService.MdeUser?.Handmodus.GetValueOrDefault() == 0; }
+        public bool MdeUserHandModeRight { get => (SettingsService.MdeUser?.Handmodus).GetValueOrDefault() == 0; }
         public bool MdeUserHandModeLeft { get => SettingsService.MdeUser?.Handmodus.GetValueOrDefault() == 1; }
 
 
