@@ -28,8 +28,8 @@ namespace belnetor.Mde.Next.ViewModels
         {
             get
             {
-                var handMode = SettingsService.MdeUser?.Handmodus.GetValueOrDefault();
-                // A hand mode of 0 places the controls at the end. Any other value, or no user,
+                var handMode = (SettingsService.MdeUser?.Handmodus).GetValueOrDefault();
+                // A hand mode of 0, or no user, places the controls at the end. Any other value
                 // places them at the start.
                 return handMode == 0 ? LayoutOptions.EndAndExpand : LayoutOptions.StartAndExpand;
             }
