@@ -53,7 +53,7 @@ namespace belnetor.Mde.Next.ViewModels
             get
             {
                 //pruefen, ob der user 1 hand modus hat
-                return SettingsService.MdeUser?.Handmodus.GetValueOrDefault() == 0
+                return (SettingsService.MdeUser?.Handmodus).GetValueOrDefault() == 0
                     ? LayoutOptions.EndAndExpand
                     : LayoutOptions.StartAndExpand;
             }
