@@ -164,6 +164,12 @@ namespace MdeNextApp.Tests
             list.DeletePositionCommand.Execute(null);
             await Task.Delay(500);
             Assert.Equal("EX-1", ist.Single().Artikelnummer);
+            // a filter typed afterwards rebuilds the shown list: the deleted line stays away
+            list.Filter = "EX";
+            System.Threading.SynchronizationContext.SetSynchronizationContext(new System.Threading.SynchronizationContext());
+            await ((MvvmHelpers.Commands.AsyncCommand)list.FilterCommand).ExecuteAsync();
+            System.Threading.SynchronizationContext.SetSynchronizationContext(null);
+            Assert.Equal("EX-1", list.MdeBelegPositionsGroupsShown.Single(g => g.Key == "ist").Single().Artikelnummer);
             list.AddNewPositionCommand.Execute(null);
             await app.WaitFor<ErfassungPositionenPage>();
             await Task.Delay(1000);
