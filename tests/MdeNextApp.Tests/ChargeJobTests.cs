@@ -128,13 +128,16 @@ namespace MdeNextApp.Tests
             colli.SubmitCommand.Execute(null);
 
             var lt = (LadungstraegerListViewModel)(await app.WaitFor<ErfassungLadungstraegerPage>()).BindingContext;
-            lt.UserInput = "EUR";
-            lt.SubmitUserInputCommand.Execute(null);
-            for (var i = 0; i < 50 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is UserInputPopUpPage); i++) await Task.Delay(100);
-            var anzahl = (UserInputPopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last();
-            anzahl.Anzahl = 2;
-            anzahl.OKCommand.Execute(null);
-            await Task.Delay(500);
+            foreach (var count in new[] { 1, 2 })   // the carrier scanned again: its count corrected from 1 to 2
+            {
+                lt.UserInput = "EUR";
+                lt.SubmitUserInputCommand.Execute(null);
+                for (var i = 0; i < 50 && !(Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.LastOrDefault() is UserInputPopUpPage); i++) await Task.Delay(100);
+                var anzahl = (UserInputPopUpPage)Rg.Plugins.Popup.Services.PopupNavigation.Instance.PopupStack.Last();
+                anzahl.Anzahl = count;
+                anzahl.OKCommand.Execute(null);
+                await Task.Delay(500);
+            }
             lt.SubmitCommand.Execute(null);
             await Save(vm);
 
