@@ -130,13 +130,14 @@ namespace belnetor.Mde.Next.ViewModels
                 // Swapping in a fresh source and cancelling the old one makes every earlier call
                 // that is still waiting see cancellation after its delay, so only the last
                 // keystroke within 300 ms goes on to filter.
-                Interlocked.Exchange(ref throttleCts, new CancellationTokenSource()).Cancel();
+                CancellationTokenSource ownCts = new CancellationTokenSource();
+                Interlocked.Exchange(ref throttleCts, ownCts).Cancel();
                 await Task.Delay(TimeSpan.FromMilliseconds(300));
 
-                // This reads the current source, so a call that was replaced during the delay
-                // stops here. A call arriving while another is still filtering is dropped rather
-                // than queued.
-                if (throttleCts.IsCancellationRequested || Filtering)
+                // This checks the source this call created, so a call that was replaced during
+                // the delay stops here. A call arriving while another is still filtering is
+                // dropped rather than queued.
+                if (ownCts.IsCancellationRequested || Filtering)
                 {
                     return;
                 }
