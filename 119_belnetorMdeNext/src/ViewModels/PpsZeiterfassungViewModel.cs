@@ -249,9 +249,9 @@ namespace belnetor.Mde.Next.ViewModels
                 _duration = value;
                 // SetDuration derives DatumZeitEnde from the start. Only its time of day is kept
                 // in _end, and the end on the record is cleared again. If SetDuration leaves the
-                // end null, End becomes 00:00.
+                // end null, End stays null.
                 MdeRueckMeldung.SetDuration(value);
-                _end = MdeRueckMeldung.DatumZeitEnde.GetValueOrDefault().TimeOfDay;
+                _end = MdeRueckMeldung.DatumZeitEnde?.TimeOfDay;
                 MdeRueckMeldung.DatumZeitEnde = null;
                 OnPropertyChanged(nameof(Duration));
                 OnPropertyChanged(nameof(End));
