@@ -224,7 +224,8 @@ namespace belnetor.Mde.Next.Views
                     if (!_favourites.Any(a => a.Kennzeichen.ToLower() == belArt.Belegart.Kennzeichen.ToLower()))
                         _favourites.Add(belArt.Belegart);
 
-                    if (!belArt.Belegart.Favoriten.Exists(a => a.Typ == FavoritTyp.Belegart))
+                    if (!belArt.Belegart.Favoriten.Exists(a => a.Typ == FavoritTyp.Belegart &&
+                        a.UserName.ToLower() == SettingsService.MdeUser.UserName.ToLower()))
                         belArt.Belegart.Favoriten.Add(fav);
                 }
                 else
@@ -233,9 +234,11 @@ namespace belnetor.Mde.Next.Views
                     // not a favourite it is null.
                     _favourites.Remove(favBelArt);
 
-                    if (belArt.Belegart.Favoriten.Exists(a => a.Typ == FavoritTyp.Belegart))
+                    if (belArt.Belegart.Favoriten.Exists(a => a.Typ == FavoritTyp.Belegart &&
+                        a.UserName.ToLower() == SettingsService.MdeUser.UserName.ToLower()))
                         belArt.Belegart.Favoriten.Remove(
-                            belArt.Belegart.Favoriten.Find(a => a.Typ == FavoritTyp.Belegart));
+                            belArt.Belegart.Favoriten.Find(a => a.Typ == FavoritTyp.Belegart &&
+                                a.UserName.ToLower() == SettingsService.MdeUser.UserName.ToLower()));
                 }
             }
             catch (Exception ex)
