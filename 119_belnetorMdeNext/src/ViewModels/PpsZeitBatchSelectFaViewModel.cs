@@ -27,6 +27,7 @@ namespace belnetor.Mde.Next.ViewModels
         private bool _filterEntryVisible;
         private readonly MdeBelegBuilderBase _mdeBuilder;
         private readonly string _arbeitsgang;
+        private bool _submitted;
 
         public Action FocusRequest { get; set; }
         public ICommand SubmitCommand { get { return _submitCommand; } set { _submitCommand = value; OnPropertyChanged("SubmitCommand"); } }
@@ -285,8 +286,9 @@ namespace belnetor.Mde.Next.ViewModels
                         var faBelege = new List<FaBelegZeitItem>();
                         faBelege.AddRange(ErfasstFaBelege.Select(a => a.FaBeleg));
                         // The page is popped before the result is set, so the awaiting caller
-                        // resumes with this screen already gone; SetResult throws if the source
-                        // was already completed.
+                        // resumes with this screen already gone; a second submit is ignored.
+                        if (_submitted) return;
+                        _submitted = true;
                         await Navigation.PopAsync();
                         _taskCompletionSource.SetResult(faBelege);
                         faBelege = null;

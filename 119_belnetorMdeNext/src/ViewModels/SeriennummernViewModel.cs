@@ -26,6 +26,7 @@ namespace belnetor.Mde.Next.ViewModels
     public class SeriennummernViewModel : MdeBaseViewModel
     {
         private ICommand _submitCommand;
+        private bool _submitted;
         public ICommand SubmitCommand
         {
             get { return _submitCommand; }
@@ -506,7 +507,9 @@ namespace belnetor.Mde.Next.ViewModels
                     newSNs.AddRange(ErfasstSeriennummernGroup[0].Select(a => new MdeBelegPositionReferenzSn { Seriennummer = a.Seriennummer }));
 
                     // The page is popped first, then the result is delivered through the
-                    // completion source; SetResult can succeed only once per instance.
+                    // completion source; a second submit is ignored.
+                    if (_submitted) return;
+                    _submitted = true;
                     await Navigation.PopAsync();
                     _taskCompletionSource.SetResult(newSNs);
                 }
