@@ -313,6 +313,15 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task OpeningTheSettingsKeepsTheLastLoginForTheLoginPage()
+        {
+            await OpenSettings();
+            var login = await Logout();
+            try { Assert.Equal(("mde1", "AP1"), (login.UserName, login.Arbeitsplatz)); }
+            finally { await Login(login); }
+        }
+
+        [Fact]
         public async Task DroppedDatabaseIsDownloadedAgain()
         {
             var settings = await OpenSettings();

@@ -56,6 +56,16 @@ namespace MdeNextApp.Tests
             Assert.True(rm.DatumZeitEnde != null && rm.PauseEnde == rm.DatumZeitEnde);   // the open pause ends with the time
         }
 
+        [Fact]
+        public async Task ClearedEndTimeStaysEmptyInsteadOfMidnight()
+        {
+            var end = new PpsZeitErfassungBatchViewModel { BatchRueckmeldung = new MdeRueckmeldungBatchItem { TemplateRueckmeldung = new MdeRueckMeldungenItem { DatumZeitStart = System.DateTime.Today.AddHours(7) } } };
+            end.End = new System.TimeSpan(9, 0, 0);
+            end.End = null;   // the end time cleared and submitted
+            await end.SubmitEndTimeCommand.ExecuteAsync();
+            Assert.Null(end.End);
+        }
+
         static string BatchRows(string kz) => $"select * from abaMdeRueckMeldungen where MdeBelegkennzeichen = '{kz}' order by ReferenzBelID";
 
         // The batch list after the employee's staff number, then the operation ZT-AG picked from it: the start page.
