@@ -375,11 +375,11 @@ namespace belnetor.Mde.Next.ViewModels
                             // rejected.
                             if (Parent.ReservierungHepler.Mode == ReservierungenModes.UserSelection && resevierungsMenge > 0 && menge < bestand.Value)
                             {
-                                if (!await new DialogService().ShowConfirmationDialogAsync(AppResources.ErrorMengeGreaterThanBestandReservierung + "\n" + AppResources.ConfirmationContinue)) return;
+                                if (!await new DialogService().ShowConfirmationDialogAsync(string.Format(AppResources.ErrorMengeGreaterThanBestandReservierung, bestand.Value - resevierungsMenge) + "\n" + AppResources.ConfirmationContinue)) return;
                             }
                             else
                             {
-                                ShowError(AppResources.ErrorMengeGreaterThanBestandReservierung);
+                                ShowError(string.Format(AppResources.ErrorMengeGreaterThanBestandReservierung, bestand.Value - resevierungsMenge));
                                 return;
                             }
                         }
