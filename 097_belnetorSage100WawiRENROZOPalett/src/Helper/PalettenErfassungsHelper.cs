@@ -757,11 +757,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.Helper
                 //adding new palletten to view
                 containerPos.SetChild("BelnetorPositionPalettenUI", PalettenUIToPalettenUIDataContainer(mandant, paletten));
 
-                // Empty and the count of shipping units only consider entries with a positive
-                // quantity; deleted or zero entries are still sent to the screen.
-                pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenLeer"] = (!paletten.Where(p => p.Menge > 0).Any()).ToDBBoolean();
+                // Empty and the count of shipping units only consider undeleted entries with a
+                // positive quantity; deleted or zero entries are still sent to the screen.
+                pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenLeer"] = (!paletten.Where(p => p.Menge > 0 && !p.Deleted).Any()).ToDBBoolean();
                 pos.GARRITIXProperties.ShortValues["BelnetorPalettePosReferencenManuell"] = palPosRefs.IstManuell.ToDBBoolean();
-                pos.GARRITIXProperties.StringValues["BelnetorPalettenInfoText"] = String.Format("Anzahl VE: {0}", paletten.Where(p => p.Menge > 0).Count());
+                pos.GARRITIXProperties.StringValues["BelnetorPalettenInfoText"] = String.Format("Anzahl VE: {0}", paletten.Where(p => p.Menge > 0 && !p.Deleted).Count());
 
                 // The info text was just written, so this branch always takes its value.
                 if (pos.GARRITIXProperties.ExistParameter("BelnetorPalettenInfoText"))
