@@ -86,10 +86,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.MacroProcess
                 connID = Conversion.ToInt32(parameters.TryGetItem("_ConnID").Value);
 
                 // mit random connID erstellen
-                // Random.Next(1, 10000) yields 1 to 9999 from one shared generator; two concurrent
-                // prints can still draw the same ConnID by chance.
+                // Random.Next(1, int.MaxValue) draws from the whole positive range of the int ConnID
+                // column with one shared generator, so two concurrent prints practically never draw
+                // the same ConnID.
                 lock (ConnIdRandomLock)
-                    connID = ConnIdRandom.Next(1, 10000);
+                    connID = ConnIdRandom.Next(1, int.MaxValue);
 
 
                 // Must run before Prepare, which reads the pallet master through _palettenManager
