@@ -90,5 +90,27 @@ namespace RenrozoPaletten.Tests
             man.MainDevice.Execute("update ELBELORVKBelegarten set USER_MitVersandeinheitenErfassung = 0");
             Assert.False(PalettenErfassungsHelper.Validate(man, beleg));
         }
+
+        // RNZ-49: a line taking from two bins counts each bin's own pallets: 40 of pallet 340123450000001014 on bin 1 and 10
+        // of pallet 340123450000001021 taken on bin 2 make 50.
+        [Fact]
+        public void PalettenErfassung_ZweiLagerplaetze()
+        {
+            var man = PalDatabase.Open(NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql", "pal-lagerbuchung-seed.sql"));
+            man.MainDevice.Execute("update ELBELORVKBelegarten set LagerbuchungWirkung = -1 where Kennzeichen = 'VLS'");
+            man.MainDevice.Execute("update abaPaletten set LagerplatzID = 2 where Versandeinheit = 340123450000001021");
+            man.MainDevice.Execute("insert into ELBELORVKBelegePositionenLager (Mandant, BelPosID, PlatzID, Menge, MengeBasis) values (1, 7101, 2, 0, 0)");
+            var beleg = new Beleg(man, Erfassungsart.Verkauf);
+            Assert.True(beleg.Load(7001));
+            var pos = beleg.Positionen[0];
+            PalettenAbfErfassungsHelper.Prepare(man, beleg, pos);
+            var container = new DataContainer();
+            PalettenAbfErfassungsHelper.BelegPositionToContainerPosition(man, pos, container);
+            foreach (DataContainer z in container.GetChild<DataContainerSet>("BelnetorPositionPalettenUI"))
+                if (Convert.ToString(z["Versandeinheit"]) == "340123450000001021") { z["Menge"] = 10m; z["Dirty"] = true; }
+            PalettenAbfErfassungsHelper.ContainerPositionToBelegPosition(man, pos, container);
+            PalettenAbfErfassungsHelper.Execute(man, beleg, pos);
+            Assert.Equal(50m, pos.MengeBasis);
+        }
     }
 }
