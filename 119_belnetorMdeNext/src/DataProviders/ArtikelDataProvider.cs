@@ -256,7 +256,9 @@ namespace belnetor.Mde.Next.DataProviders
                     vm.SelectedObject.Varianten.Clear();
                     vm.SelectedObject.Varianten.Add(variante);
                     // The list page is popped before the result is set so the caller resumes with
-                    // the page already gone.
+                    // the page already gone; a second tap is ignored.
+                    if (vm._itemSubmitted) return;
+                    vm._itemSubmitted = true;
                     await Navigation.PopAsync();
                     vm.SetResult(vm.SelectedObject);
                 });

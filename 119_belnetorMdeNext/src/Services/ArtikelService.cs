@@ -262,7 +262,9 @@ namespace belnetor.Mde.Next.Services
                     vm.SelectedObject.Varianten.Clear();
                     vm.SelectedObject.Varianten.Add(variante);
                     // The page is popped before the result is set, so the awaiting code resumes
-                    // with the list already gone.
+                    // with the list already gone; a second tap is ignored.
+                    if (vm._itemSubmitted) return;
+                    vm._itemSubmitted = true;
                     await Navigation.PopAsync();
                     vm.SetResult(vm.SelectedObject);
                 });

@@ -65,6 +65,7 @@ namespace belnetor.Mde.Next.ViewModels
         }
 
         private T _selectedObject;
+        internal bool _itemSubmitted;
 
         public ListViewWithFilterViewModel():base()
         {
@@ -74,6 +75,9 @@ namespace belnetor.Mde.Next.ViewModels
                 // the screen stays open.
                 if (EqualityComparer<T>.Default.Equals(SelectedObject, default(T)))
                     return;
+                // A second tap while the page is popping is ignored.
+                if (_itemSubmitted) return;
+                _itemSubmitted = true;
                 await Navigation.PopAsync();
                 // Completes the caller's pending task after the page is popped.
                 SetResult(SelectedObject);

@@ -601,6 +601,8 @@ namespace belnetor.Mde.Next.ViewModels
             vm.FilterFunction = (MdeUserItem a) => a.UserName.ToUpper().Contains(vm.Filter.ToUpper());
             vm.ItemSelectedCommand = new AsyncCommand(async () =>
             {
+                if (vm._itemSubmitted) return;
+                vm._itemSubmitted = true;
                 await Navigation.PopAsync();
                 vm.SetResult(vm.SelectedObject);
             });

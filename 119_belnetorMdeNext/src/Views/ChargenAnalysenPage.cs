@@ -298,7 +298,9 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
                 vmSelect.ItemSelectedCommand = new AsyncCommand(async () =>
                 {
                     // The selection page is popped before the result is set, so the awaiting code
-                    // continues with this page back on top.
+                    // continues with this page back on top; a second tap is ignored.
+                    if (vmSelect._itemSubmitted) return;
+                    vmSelect._itemSubmitted = true;
                     await _navigation.PopAsync();
                     vmSelect.SetResult(vmSelect.SelectedObject);
                 });

@@ -353,7 +353,9 @@ namespace belnetor.Mde.Next.Views
                      vm.ItemSelectedCommand = new AsyncCommand(async () =>
                      {
                          // The list page is popped before the result is set, so the code awaiting
-                         // ClosedTask runs after the page is gone.
+                         // ClosedTask runs after the page is gone; a second tap is ignored.
+                         if (vm._itemSubmitted) return;
+                         vm._itemSubmitted = true;
                          await _navigation.PopAsync();
                          vm.SetResult(vm.SelectedObject);
                      });
@@ -393,6 +395,8 @@ namespace belnetor.Mde.Next.Views
                     vm.FilterFunction = (GruppenItem a) => a.Gruppe.ToUpper().Contains(vm.Filter.ToUpper()) || a.Bezeichnung.ToUpper().Contains(vm.Filter.ToUpper()); ;
                     vm.ItemSelectedCommand = new AsyncCommand(async () =>
                     {
+                        if (vm._itemSubmitted) return;
+                        vm._itemSubmitted = true;
                         await _navigation.PopAsync();
                         vm.SetResult(vm.SelectedObject);
                     });

@@ -234,7 +234,10 @@ namespace belnetor.Mde.Next.Views
                     vm.ItemSelectedCommand = new AsyncCommand(async () =>
                     {
                         // The picker page is popped before the result is set, so code awaiting
-                        // ClosedTask resumes with the list page already gone.
+                        // ClosedTask resumes with the list page already gone; a second tap is
+                        // ignored.
+                        if (vm._itemSubmitted) return;
+                        vm._itemSubmitted = true;
                         await Navigation.PopAsync();
                         vm.SetResult(vm.SelectedObject);
                     });
@@ -286,6 +289,8 @@ namespace belnetor.Mde.Next.Views
 
                     vm.ItemSelectedCommand = new AsyncCommand(async () =>
                     {
+                        if (vm._itemSubmitted) return;
+                        vm._itemSubmitted = true;
                         await Navigation.PopAsync();
                         vm.SetResult(vm.SelectedObject);
                     });
