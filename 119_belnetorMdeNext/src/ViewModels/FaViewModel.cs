@@ -279,13 +279,14 @@ namespace belnetor.Mde.Next.ViewModels
 
 		private async Task ApplyFaBelegCommandAsync()
 		{
+			// Guards against re-entry: the scanner Enter key and the button can both fire this
+			// command, and SetFaBelegCommandAsync may call it again through
+			// EmpfaengerAutoBestaetigen while the first run is still awaiting. A rejected call
+			// returns before the try, so its finally does not release the running call's flag.
+			if (InSubmitApplyFaBelegCommand) return;
+			InSubmitApplyFaBelegCommand = true;
 			try
 			{
-				// Guards against re-entry: the scanner Enter key and the button can both fire this
-				// command, and SetFaBelegCommandAsync may call it again through
-				// EmpfaengerAutoBestaetigen while the first run is still awaiting.
-				if (InSubmitApplyFaBelegCommand) return;
-				InSubmitApplyFaBelegCommand = true;
 
 				// A typed but not yet loaded id is looked up first, so pressing apply directly
 				// after typing still works.
