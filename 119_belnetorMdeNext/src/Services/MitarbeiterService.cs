@@ -86,6 +86,7 @@ namespace belnetor.Mde.Next.Services
                 }
             });
 
+            var loggedIn = false;
             vm.LoginMitarbeiterCommand = new AsyncCommand(async () =>
             {
                 try
@@ -108,7 +109,10 @@ namespace belnetor.Mde.Next.Services
                             if (isValid)
                             {
                                 // The page is popped before the result is set, so the awaiting
-                                // caller resumes after navigation is back.
+                                // caller resumes after navigation is back; a second login while
+                                // the page is popping is ignored.
+                                if (loggedIn) return;
+                                loggedIn = true;
                                 await Navigation.PopAsync();
                                 vm._taskCompletionSource.SetResult(vm.Mitarbeiter);
                             }

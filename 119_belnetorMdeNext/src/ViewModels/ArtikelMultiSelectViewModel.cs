@@ -18,6 +18,8 @@ namespace belnetor.Mde.Next.ViewModels
 {
     public class ArtikelMultiSelectViewModel : MdeBaseViewModel
     {
+        private bool _submitted;
+
         public ArtikelMultiSelectViewModel() : base()
         {
         }
@@ -55,8 +57,9 @@ namespace belnetor.Mde.Next.ViewModels
                 {
 
                     // The page is popped before the result is set, so the awaiting caller resumes
-                    // only once this page is gone. SetResult throws if the result was already set,
-                    // which ShowError then reports.
+                    // only once this page is gone; a second submit is ignored.
+                    if (_submitted) return;
+                    _submitted = true;
                     await Navigation.PopAsync();
                     _taskCompletionSource.SetResult(ArtikelnShowList.Where(a => a.Selected).Select(a => a.Item).ToList());
                 }

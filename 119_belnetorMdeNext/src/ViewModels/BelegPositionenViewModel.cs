@@ -226,8 +226,11 @@ namespace belnetor.Mde.Next.ViewModels
 
         async Task doAddNewItem()
         {
+            // A tap while the page is already popping is ignored.
+            if (_itemSelected) return;
             try
             {
+                _itemSelected = true;
                 await Navigation.PopAsync();
                 // A null result tells the caller to start a new line instead of editing an
                 // existing one.
@@ -292,6 +295,8 @@ namespace belnetor.Mde.Next.ViewModels
 
                     if (!ValidateItem(firstItem)) return;
 
+                    if (_itemSelected) return;
+                    _itemSelected = true;
                     await Navigation.PopAsync();
                     _taskCompletionSource.SetResult(firstItem.MdeBelegPosition);
                 }

@@ -26,6 +26,7 @@ namespace belnetor.Mde.Next.ViewModels
         private ICommand _submitCommand;
         private ICommand _filterCommand;
         private ICommand _addChargeCommand;
+        private bool _submitted;
 
         private string _chargeFilter;
         private decimal _sollMenge;
@@ -308,7 +309,9 @@ namespace belnetor.Mde.Next.ViewModels
                 ResultRef.Parent.Menge = ResultRef.Menge;
 
                 // The page is popped before the result is set, so the caller continues on the
-                // previous page.
+                // previous page. A second submit while the page is popping is ignored.
+                if (_submitted) return;
+                _submitted = true;
                 await Navigation.PopAsync();
 
                 _taskCompletionSource.SetResult(ResultRef);

@@ -21,6 +21,7 @@ namespace belnetor.Mde.Next.ViewModels
 	{
         MdeBelegartenItem _mdeBelegart;
         BelegartenUserFavoritenItem _favoritItem;
+        bool _closed;
 
         public IAsyncCommand SelectFarbeCommand { get; set; }
         public ICommand SaveCommand { get;  }
@@ -117,6 +118,9 @@ namespace belnetor.Mde.Next.ViewModels
                 // The page is closed only after the save succeeds; on an error the user stays on
                 // the page with the message shown.
                 await new BelegartenUserFavoritenDataProvider(Navigation).Save(Favorit);
+                // A second tap while the page is popping is ignored.
+                if (_closed) return;
+                _closed = true;
                 await Navigation.PopAsync();
                 // Set after PopAsync so the caller resumes only once the page is gone.
                 _taskCompletionSource.SetResult(true);
@@ -131,6 +135,8 @@ namespace belnetor.Mde.Next.ViewModels
             try
             {
                 await new BelegartenUserFavoritenDataProvider(Navigation).Delete(Favorit);
+                if (_closed) return;
+                _closed = true;
                 await Navigation.PopAsync();
                 _taskCompletionSource.SetResult(false);
             }

@@ -160,7 +160,10 @@ namespace belnetor.Mde.Next.ViewModels
 
                         // The page is popped before the result is set, so whoever awaits the
                         // result resumes only after navigation returns. The result is flagged when
-                        // the save was not manual.
+                        // the save was not manual. A second save while the page is popping is
+                        // ignored.
+                        if (_saved) return;
+                        _saved = true;
                         await Navigation.PopAsync();
                         _taskCompletionSource.SetResult(new BelegErfasungResultMessage(
 							ValidationMessageType.Success, AppResources.CaptionBelegSaved, belegSaveMode != BelegSaveMode.Saving));

@@ -227,6 +227,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
         private bool _inKommProcess;
+        private bool _saved;
         private MdeBeleg _ppsSubBeleg;
         public bool ShowOnlineKommMaster
         {

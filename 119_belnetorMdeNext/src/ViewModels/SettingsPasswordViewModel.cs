@@ -53,6 +53,7 @@ namespace belnetor.Mde.Next.ViewModels
         }
 
         private bool _changePasswordVisible = false;
+        private bool _loggedIn = false;
         public bool ChangePasswordVisible
         {
             get { return _changePasswordVisible; }
@@ -100,9 +101,11 @@ namespace belnetor.Mde.Next.ViewModels
                     // If unlocking fails, it throws. The page then stays open and the completion
                     // task stays pending.
                     await SettingsService.UnlockSettings(Password);
+                    if (_loggedIn) return;
+                    _loggedIn = true;
                     await Navigation.PopAsync();
-                    // Completing the task resumes the caller awaiting ClosedTask. SetResult throws
-                    // if it runs a second time.
+                    // Completing the task resumes the caller awaiting ClosedTask; a second tap
+                    // returns above.
                     _taskCompletionSource.SetResult(true);
                 }
                 catch(Exception ex)

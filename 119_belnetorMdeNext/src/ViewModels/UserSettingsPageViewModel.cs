@@ -50,6 +50,7 @@ namespace belnetor.Mde.Next.ViewModels
         }
 
         private bool _saveSettings;
+        private bool _saved;
         public bool SaveSettings
         {
             get
@@ -158,6 +159,8 @@ namespace belnetor.Mde.Next.ViewModels
                 // Listening stops before the page is popped, so tags are not read after the page
                 // closes.
                 SwitchNFC(false);
+                if (_saved) return;
+                _saved = true;
                 await Navigation.PopAsync();
                 _taskCompletionSource.SetResult(true);
             }

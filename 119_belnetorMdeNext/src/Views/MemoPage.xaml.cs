@@ -110,6 +110,7 @@ namespace belnetor.Mde.Next.Views
         public bool ClearMemoAllowed => ClearMemoMode != 0;
 
         private ICommand _submitCommand;
+        private bool _submitted;
         public ICommand SubmitCommand
         {
             get => _submitCommand;
@@ -136,9 +137,11 @@ namespace belnetor.Mde.Next.Views
             _settingsService = settingsService;
             InitializeComponent();
             // The page is popped before the result is set, so code awaiting ClosedTask resumes
-            // after the page has left the navigation stack.
+            // after the page has left the navigation stack; a second submit is ignored.
             SubmitCommand = new AsyncCommand(async () =>
             {
+                if (_submitted) return;
+                _submitted = true;
                 await Navigation.PopAsync();
                 _taskCompletionSource.SetResult(Memo);
             });

@@ -20,6 +20,7 @@ namespace belnetor.Mde.Next.Views
         /// </summary>
         public System.Threading.Tasks.Task<MdeBelegeBilderItem> ClosedTask => _taskCompletionSource?.Task;
         private ICommand _submitCommand;
+        private bool _submitted;
         public ICommand SubmitCommand { get => _submitCommand; set { _submitCommand = value; OnPropertyChanged(nameof(SubmitCommand)); } }
         private readonly TaskCompletionSource _taskCompletionSource = new TaskCompletionSource();
 
@@ -129,7 +130,9 @@ namespace belnetor.Mde.Next.Views
             var bildItem = new MdeBelegeBilderItem() { Bild = ms.ToArray(), BildTyp = 1, BildText = UnterschriftKlartext };
 
             // The page is popped before the result is set, so the caller continues with the page
-            // already off the stack.
+            // already off the stack. A second submit is ignored.
+            if (_submitted) return;
+            _submitted = true;
             await Navigation.PopAsync();
             _taskCompletionSource.SetResult(bildItem);
         }

@@ -418,6 +418,8 @@ namespace belnetor.Mde.Next.Views
             
             request.EventName = $"{request.EventName}.{_className}";
             if (!await _mdeBuilder.ValidateEvent(request)) return;
+            if (submitted) return;
+            submitted = true;
             await Navigation.PopAsync();
             _taskCompletionSource.SetResult(true);
         }
@@ -534,6 +536,7 @@ namespace belnetor.Mde.Next.Views
         }
 
         private bool inSubmit;
+        private bool submitted;
 
         public UserFieldsPage(MdeBelegBuilderBase mdeBuilder, string className, UserDefinedFieldsCollection userFields,
             IEnumerable<MdeBelegartenUserFieldsItem> userFieldsDefined, MdeBelegPosition mdePos,
