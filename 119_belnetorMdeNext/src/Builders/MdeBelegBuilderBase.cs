@@ -1305,6 +1305,7 @@ namespace belnetor.Mde.Next.Builders
                 }
             });
 
+            var submitted = false;
             viewModel.SubmitItem = async o =>   //submit with touch
             {
                 try
@@ -1323,6 +1324,9 @@ namespace belnetor.Mde.Next.Builders
                     {
                         return;
                     }
+                    // A second tap or back press while the list is popping is ignored.
+                    if (submitted) return;
+                    submitted = true;
                     await _navigation.PopAsync();
                     // The page is popped before the result is set so the awaiting caller continues
                     // on the list's parent page.

@@ -254,11 +254,15 @@ namespace belnetor.Mde.Next.Builders
                     MdeBelegkennzeichen = MdeBelegart.Kennzeichen,
                 };
 
+                // A second pick or scan while the list is popping is ignored.
+                var selected = false;
                 vm.SelectCommand = new AsyncCommand<FaBelegZeitItem>(async (FaBelegZeitItem item) =>
                 {
                     var faTupple = await SubmitFertigungsauftag(item.BelId, vm.FaBelegeFilterPosition, Mitarbeiter.Nummer);
                     if (faTupple == null) return;
 
+                    if (selected) return;
+                    selected = true;
                     await _navigation.PopAsync();
                     vm._taskCompletionSource.SetResult(faTupple);
                 });
@@ -336,6 +340,8 @@ namespace belnetor.Mde.Next.Builders
                                     var faTupple = await SubmitFertigungsauftag(input.Item1, faBelegeFilterPosition, Mitarbeiter.Nummer);
                                     if (faTupple == null) return;
 
+                                    if (selected) return;
+                                    selected = true;
                                     await _navigation.PopAsync();
                                     vm._taskCompletionSource.SetResult(faTupple);
                                 }
@@ -505,6 +511,9 @@ namespace belnetor.Mde.Next.Builders
             MdeRueckMeldung = await _faBelegService.SaveMdeRueckmeldung(vm.MdeRueckMeldung);
             if (MdeRueckMeldung == null) return;
 
+            // A second start while the page is popping is ignored.
+            if (vm._closed) return;
+            vm._closed = true;
             await _navigation.PopAsync();
             vm._taskCompletionSource.SetResult(new ValidationMessage(ValidationMessageType.Success, "Zeiterfassung gestartet."));
         }
@@ -563,6 +572,8 @@ namespace belnetor.Mde.Next.Builders
                 MdeRueckMeldung = await _faBelegService.SaveMdeRueckmeldung(vm.MdeRueckMeldung);
                 if (MdeRueckMeldung == null) return;
 
+                if (vm._closed) return;
+                vm._closed = true;
                 await _navigation.PopAsync();
                 vm._taskCompletionSource.SetResult(new ValidationMessage(ValidationMessageType.Success, "Zeitrueckmeldung gespeichert"));
             });
@@ -681,6 +692,8 @@ namespace belnetor.Mde.Next.Builders
                 MdeRueckMeldung = await _faBelegService.SaveMdeRueckmeldung(vm.MdeRueckMeldung);
                 if (MdeRueckMeldung == null) return;
 
+                if (vm._closed) return;
+                vm._closed = true;
                 await _navigation.PopAsync();
                 vm._taskCompletionSource.SetResult(new ValidationMessage(ValidationMessageType.Success, "Zeiterfassung beendet."));
             });

@@ -157,12 +157,16 @@ namespace belnetor.Mde.Next.Builders {
 
                 // The page is popped before the result is set so that the awaiting workflow
                 // continues with the list already closed; without a selected item nothing happens.
+                // A second tap while the list is popping is ignored.
+                var selected = false;
                 vm.SelectCommand = new AsyncCommand(async () => {
 
                     try {
 
                         if (!(vm.ItemSelected is null)) {
 
+                            if (selected) return;
+                            selected = true;
                             await _navigation.PopAsync();
                             vm._taskCompletionSource.SetResult(vm.ItemSelected.BatchRueckmeldung);
                         }
@@ -231,6 +235,7 @@ namespace belnetor.Mde.Next.Builders {
                 Title = subTitle
             };
 
+            var started = false;
             vm.StartCommand = new AsyncCommand(async () => {
 
                 // With check value 3 the production orders are chosen when starting; cancelling
@@ -250,6 +255,8 @@ namespace belnetor.Mde.Next.Builders {
 
                 await _zeitRmService.SaveBatch(rm);
 
+                if (started) return;
+                started = true;
                 await _navigation.PopAsync();
                 // Success makes StartWorkflow loop back to the list.
                 vm._taskCompletionSource.SetResult(new ValidationMessage(ValidationMessageType.Success, "Zeiterfassung gestartet."));
@@ -318,6 +325,7 @@ namespace belnetor.Mde.Next.Builders {
                 vm.SetFocus?.Invoke(null);
             }
 
+            var stopped = false;
             vm.StopCommand = new AsyncCommand(async () => {
 
                 // With check value 4 the production orders are chosen when ending instead of when
@@ -338,6 +346,8 @@ namespace belnetor.Mde.Next.Builders {
 
                 await _zeitRmService.SaveBatch(rm);
 
+                if (stopped) return;
+                stopped = true;
                 await _navigation.PopAsync();
                 vm._taskCompletionSource.SetResult(new ValidationMessage(ValidationMessageType.Success, "Zeiterfassung beendet."));
             });

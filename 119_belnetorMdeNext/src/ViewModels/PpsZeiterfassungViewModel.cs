@@ -14,6 +14,7 @@ namespace belnetor.Mde.Next.ViewModels
 {
     public class PpsZeiterfassungViewModel : MdeBaseViewModel
     {
+        internal bool _closed;
         private FaBelegItem _faBelegItem;
         private FaBelegPositionItem _faBelegPosition;
         private string _belegPositionBezeichnung;
