@@ -19,6 +19,7 @@ namespace belnetor.Mde.Next.ViewModels
 {
     public class ErfassungColliListViewModel : MdeBaseViewModel
     {
+        private bool _submitted;
         readonly MengenCalculatorColli _colliCalculator;
         public IEnumerable<ChargeBestandItem> ChargenBestaende { get; private set; }
         public IEnumerable<SeriennummerItem> Seriennummern { get; private set; }
@@ -285,7 +286,9 @@ namespace belnetor.Mde.Next.ViewModels
             SubmitCommand = new AsyncCommand(async () =>
             {
                 // This completes the caller's awaited task with the current package list before
-                // leaving the page. SetResult throws if the task has already been completed.
+                // leaving the page; a second submit is ignored.
+                if (_submitted) return;
+                _submitted = true;
                 _taskCompletionSource.SetResult(Collies.Select(a => a.MdeColli));
                 await Navigation.PopAsync();
             });

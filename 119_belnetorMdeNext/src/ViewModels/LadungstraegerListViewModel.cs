@@ -20,6 +20,7 @@ namespace belnetor.Mde.Next.ViewModels
 {
     public class LadungstraegerListViewModel : MdeBaseViewModel
     {
+        private bool _submitted;
         public ICommand SearchLagungstraegerCommand { get; set; }
 
         #region Anzeige Hand-/Maschinenmodus
@@ -142,7 +143,9 @@ namespace belnetor.Mde.Next.ViewModels
                 try
                 {
                     // The page is popped before the result is set. If popping throws, the result
-                    // is never set and the caller keeps waiting.
+                    // is never set and the caller keeps waiting. A second submit is ignored.
+                    if (_submitted) return;
+                    _submitted = true;
                     await Navigation.PopAsync();
                     // Every item is written back with the mode given at construction. The
                     // line-level constructor passes the default mode.

@@ -56,6 +56,7 @@ namespace belnetor.Mde.Next.ViewModels
             get => (SettingsService.MdeUser?.Handmodus).GetValueOrDefault() == 0 ? LayoutOptions.EndAndExpand : LayoutOptions.StartAndExpand;
         }
         private bool _multiSelect;
+        private bool _submitted;
 
 
         public PaletteSelectFlatItem SelectedObject
@@ -246,6 +247,9 @@ namespace belnetor.Mde.Next.ViewModels
 
                         parPal.ChildPaletten.Remove(pal);
                     }
+                    // A second submit while the page is popping is ignored.
+                    if (_submitted) return;
+                    _submitted = true;
                     await Navigation.PopAsync();
                     // The result is set only after navigation back completes, and only if no step
                     // above threw.

@@ -13,6 +13,7 @@ namespace belnetor.Mde.Next.ViewModels
 {
     public class PalettenMultiSelectViewModel : MdeBaseViewModel
     {
+        private bool _submitted;
         private string _scannerInput;
         private System.Windows.Input.ICommand _itemSelectedCommand;
         private PaletteSelectFlatItem _selectedObject;
@@ -172,6 +173,8 @@ namespace belnetor.Mde.Next.ViewModels
             {
                 try
                 {
+                    if (_submitted) return;
+                    _submitted = true;
                     await Navigation.PopAsync();
                     // The result holds the parent pallet of each selected row, so a pallet with
                     // several ticked positions is listed once per ticked position. The screen is

@@ -35,6 +35,7 @@ namespace belnetor.Mde.Next.Views
         public Data.MdeBelegPosition MdeBelegPosition { get; set; }
 
         internal TaskCompletionSource<object> _taskCompletionSource = new TaskCompletionSource<object>();
+        private bool _deleted;
 
         public MdeBelegBildPage()
         {
@@ -64,6 +65,8 @@ namespace belnetor.Mde.Next.Views
                 if (!await dialogService.ShowConfirmationDialogAsync(popUp))
                     return;
 
+                if (_deleted) return;
+                _deleted = true;
                 await Navigation.PopAsync();
 
                 // Completing after the pop lets a caller awaiting ClosedTask remove the photo once

@@ -98,6 +98,7 @@ namespace belnetor.Mde.Next.Views
         /// ClosedTask to learn that the pictures were edited.
         /// </summary>
         TaskCompletionSource<object> _taskCompletionSource = new TaskCompletionSource<object>();
+        bool _submitted;
 
         public Task<object> ClosedTask => _taskCompletionSource?.Task;
 
@@ -149,7 +150,9 @@ namespace belnetor.Mde.Next.Views
         async Task Submit()
         {
             // The page is popped first, so whoever awaits ClosedTask resumes after navigation has
-            // returned.
+            // returned. A second submit is ignored.
+            if (_submitted) return;
+            _submitted = true;
             await this.Navigation.PopAsync();
             _taskCompletionSource.SetResult(true);
         }
