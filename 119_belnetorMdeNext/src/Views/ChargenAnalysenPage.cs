@@ -50,6 +50,7 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
     #region Private Fields
     private readonly Dictionary<string, object> _genEntries = new();
     private bool inSubmit = false;
+    private bool submitted = false;
     #endregion
 
     #region Public Constructors
@@ -358,6 +359,9 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
             // and closed while a value is still being replaced or checked by the event service.
             while (IsBusy)
                 await Task.Delay(100);
+            // A second submit after the first has passed validation is ignored, so it neither
+            // flips the signs back nor pops again.
+            if (submitted) return;
             if (_mdeAnalysen.Any(a => a.Type == (short)MerkmalTyp.Bool))
             {
                 foreach (var item in _mdeAnalysen.Where(a => a.Type == (short)MerkmalTyp.Bool))
@@ -371,6 +375,7 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
             // Only text and number entries and date pickers are validated here; a checkbox never
             // blocks the submit.
             if (!FormValid()) return;
+            submitted = true;
             await _navigation.PopAsync();
             // Completes ClosedTask with the edited analysis list; the caller awaiting ClosedTask
             // receives the same objects the inputs were bound to.
