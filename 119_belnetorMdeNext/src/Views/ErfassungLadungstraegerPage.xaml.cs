@@ -33,19 +33,21 @@ namespace belnetor.Mde.Next.Views
         {
             try
             {
-                // IsBusy blocks a second back press while the first is still running.
+                // IsBusy blocks a second back press; it stays set once the page is popping, so a
+                // second press neither pops the caller's page nor sets the result again.
                 if (IsBusy) return true;
                 IsBusy = true;
                 var vm = BindingContext as LadungstraegerListViewModel;
-                // Back hands the caller an empty sequence, not null. SetResult throws if the
-                // result was already set.
-                vm._taskCompletionSource.SetResult(Enumerable.Empty<MdeBelegLadungstraeger>());
+                // Back hands the caller an empty sequence, not null. A result that was already
+                // set is left as it is.
+                vm._taskCompletionSource.TrySetResult(Enumerable.Empty<MdeBelegLadungstraeger>());
                 Navigation.PopAsync();
                 return true;
             }
-            finally
+            catch
             {
                 IsBusy = false;
+                throw;
             }
         }
 
