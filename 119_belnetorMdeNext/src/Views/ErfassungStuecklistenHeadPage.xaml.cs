@@ -79,11 +79,12 @@ namespace belnetor.Mde.Next.Views
                 // The user is asked before the document is cancelled; a false result keeps the
                 // page open.
                 result = await vm.MdeBuilder.CancelBeleg(false);
-                // The bar colour is reset even when the user declines, so it no longer matches the
-                // target line.
-                vm.ChangeBarBackgroundColor(null);
+                // The bar colour is reset only when the document is cancelled and the page closes.
                 if (result)
+                {
+                    vm.ChangeBarBackgroundColor(null);
 				    await Navigation.PopAsync();
+                }
             });
             // Always reports the back press as handled so the page stays open; it is popped only
             // inside the queued callback, after CancelBeleg returns true.
