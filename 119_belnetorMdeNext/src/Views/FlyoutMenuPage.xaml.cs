@@ -147,7 +147,7 @@ namespace belnetor.Mde.Next.Views
         /// </summary>
         public void UpdatePropertyChange()
         {
-            OnPropertyChanged(nameof(LoginCaption));
+            LoginCaption = null;
             OnPropertyChanged(nameof(CurrentUser));
             OnPropertyChanged(nameof(CurrentArbeitsplatz));
             OnPropertyChanged(nameof(OnlineModeCaption));
