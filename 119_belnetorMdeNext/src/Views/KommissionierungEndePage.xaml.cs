@@ -32,6 +32,7 @@ namespace belnetor.Mde.Next.Views
         private string _veNummer;
         private readonly Dictionary<string, IconedEntry> _genEntries = new Dictionary<string, IconedEntry>();
         private bool inSubmit = false;
+        private bool _kommissionierungEndeRunning = false;
 
         public string TitleCaption { get; set; }
         public string Subtitle { get; set; }
@@ -122,20 +123,6 @@ namespace belnetor.Mde.Next.Views
             if (string.IsNullOrEmpty(fields))
                 return;
             InitFields(fields.Split(';'));
-
-            // Applies the default load carrier through the entry's own submit, so it is looked up
-            // and validated like a manual input.
-            if (!string.IsNullOrWhiteSpace(DefaultLT) && LadungstraegerEntry != null)
-            {
-                LadungstraegerEntry.Text = DefaultLT;
-                LadungstraegerEntry.SubmitCommand?.Execute(this);
-            }
-
-            // The count starts at 1, and errors raised by validators while setting the initial
-            // values are cleared so the screen does not open in an error state.
-            if (LadungstraegerAnzahl != null) LadungstraegerAnzahl.Text = "1";
-            foreach (var entry in _genEntries.Values)
-                entry.HasError = false;
         }
 
         /// <summary>
@@ -205,14 +192,14 @@ namespace belnetor.Mde.Next.Views
                     // palette keeps what the user typed. Weights use three decimals; the size
                     // fields below use two and the counts none.
                     var bruttogewicht = palItem?.Bruttogewicht.GetValueOrDefault();
-                    if (bruttogewicht != 0)
+                    if (bruttogewicht.GetValueOrDefault() != 0)
                         _genEntries["Bruttogewicht"].Text = bruttogewicht.GetValueOrDefault().ToString("N3");
                 }
 
                 if (_genEntries.ContainsKey("Nettogewicht"))
                 {
                     var nettogewicht = palItem?.Nettogewicht.GetValueOrDefault();
-                    if (nettogewicht != 0)
+                    if (nettogewicht.GetValueOrDefault() != 0)
                         _genEntries["Nettogewicht"].Text = nettogewicht.GetValueOrDefault().ToString("N3");
                 }
 
@@ -220,42 +207,42 @@ namespace belnetor.Mde.Next.Views
                 if (_genEntries.ContainsKey("Taragewicht"))
                 {
                     var taragewicht = palItem?.Taragewicht.GetValueOrDefault();
-                    if (taragewicht != 0)
+                    if (taragewicht.GetValueOrDefault() != 0)
                         _genEntries["Taragewicht"].Text = taragewicht.GetValueOrDefault().ToString("N3");
                 }
 
                 if (_genEntries.ContainsKey("Laenge"))
                 {
                     var laenge = palItem?.Laenge.GetValueOrDefault();
-                    if (laenge != 0)
+                    if (laenge.GetValueOrDefault() != 0)
                         _genEntries["Laenge"].Text = laenge.GetValueOrDefault().ToString("N2");
                 }
 
                 if (_genEntries.ContainsKey("Breite"))
                 {
                     var breite = palItem?.Breite.GetValueOrDefault();
-                    if (breite != 0)
+                    if (breite.GetValueOrDefault() != 0)
                         _genEntries["Breite"].Text = breite.GetValueOrDefault().ToString("N2");
                 }
 
                 if (_genEntries.ContainsKey("Hoehe"))
                 {
                     var hoehe = palItem?.Hoehe.GetValueOrDefault();
-                    if (hoehe != 0)
+                    if (hoehe.GetValueOrDefault() != 0)
                         _genEntries["Hoehe"].Text = hoehe.GetValueOrDefault().ToString("N2");
                 }
 
                 if (_genEntries.ContainsKey("AnzahlLagen"))
                 {
                     var anzahlLagen = palItem?.AnzahlLagen.GetValueOrDefault();
-                    if (anzahlLagen != 0)
+                    if (anzahlLagen.GetValueOrDefault() != 0)
                         _genEntries["AnzahlLagen"].Text = anzahlLagen.GetValueOrDefault().ToString("N0");
                 }
 
                 if (_genEntries.ContainsKey("AnzahlIEKartonProLage"))
                 {
                     var anzahlIeKartonproLage = palItem?.AnzahlIEKartonProLage.GetValueOrDefault();
-                    if (anzahlIeKartonproLage != 0)
+                    if (anzahlIeKartonproLage.GetValueOrDefault() != 0)
                         _genEntries["AnzahlIEKartonProLage"].Text = anzahlIeKartonproLage.GetValueOrDefault().ToString("N0");
                 }
 
@@ -511,6 +498,20 @@ namespace belnetor.Mde.Next.Views
 
             // Execute LT submit if present (independent of NVE field presence)
             LadungstraegerEntry?.SubmitCommand?.Execute(this);
+
+            // Applies the default load carrier through the entry's own submit, so it is looked up
+            // and validated like a manual input.
+            if (!string.IsNullOrWhiteSpace(DefaultLT) && LadungstraegerEntry != null)
+            {
+                LadungstraegerEntry.Text = DefaultLT;
+                LadungstraegerEntry.SubmitCommand?.Execute(this);
+            }
+
+            // The count starts at 1, and errors raised by validators while setting the initial
+            // values are cleared so the screen does not open in an error state.
+            if (LadungstraegerAnzahl != null) LadungstraegerAnzahl.Text = "1";
+            foreach (var genEntry in _genEntries.Values)
+                genEntry.HasError = false;
         }
       
         /// <summary>
@@ -720,7 +721,9 @@ namespace belnetor.Mde.Next.Views
                     buttonFavorit.Clicked += async (s, e) =>
                     {
                         // A favorite sets the shipping unit and, if the form is valid, finishes
-                        // the unit right away without the confirm button.
+                        // the unit right away without the confirm button. While a unit is being
+                        // finished, a tap neither replaces its shipping unit nor adds it again.
+                        if (_kommissionierungEndeRunning) return;
                         VENummer = favoriten.Wert;
 
                         if (await SetVeNummer(true))
@@ -809,6 +812,7 @@ namespace belnetor.Mde.Next.Views
         /// </summary>
         async void Ok_Clicked(object sender, EventArgs e)
         {
+            if (_kommissionierungEndeRunning) return;
             if (FormValid())
             {
                 // If the typed number differs from the resolved shipping unit, the button only
@@ -825,40 +829,49 @@ namespace belnetor.Mde.Next.Views
 
         private async Task SubmitKommissionierungEnde()
         {
-            // The count falls back to 1 when the entry is missing, empty, not a number or not
-            // positive.
-            LtItemAnzahl = 1;
-            if (this.LadungstraegerAnzahl != null)
+            if (_kommissionierungEndeRunning) return;
+            _kommissionierungEndeRunning = true;
+            try
             {
-                Int32.TryParse(this.LadungstraegerAnzahl.Text, out var ltAnzahl);
+                // The count falls back to 1 when the entry is missing, empty, not a number or not
+                // positive.
+                LtItemAnzahl = 1;
+                if (this.LadungstraegerAnzahl != null)
+                {
+                    Int32.TryParse(this.LadungstraegerAnzahl.Text, out var ltAnzahl);
 
-                if (ltAnzahl > 0)
-                    this.LtItemAnzahl = ltAnzahl;
+                    if (ltAnzahl > 0)
+                        this.LtItemAnzahl = ltAnzahl;
+                }
+
+                var eventTyp = _mdePositionsType == MdePositionsType.Kommissionierposition
+                    ? BelegartenSubmitEvents.OnSubmitEanKommissionierungVe
+                    : BelegartenSubmitEvents.OnSubmitEanEinlagerungVe;
+
+                // Validierung der Eingaben
+                var valid = await _mdeBuilder.ValidateEvent(eventTyp, this.VENummer);
+                if (!valid)
+                {
+                    await SetFocus(null);
+                    return;
+                }
+
+                var ret = true;
+                if (this.AddKommisionierungEnde != null)
+                    ret = await this.AddKommisionierungEnde(this.MdePositionPal, this.LtItem, this.LtItemAnzahl);
+
+                // A callback returning false keeps the page open and leaves ClosedTask pending.
+                if (!ret)
+                    return;
+
+                await Navigation.PopAsync();
+
+                this._taskCompletionSource.SetResult(true);
             }
-
-            var eventTyp = _mdePositionsType == MdePositionsType.Kommissionierposition
-                ? BelegartenSubmitEvents.OnSubmitEanKommissionierungVe
-                : BelegartenSubmitEvents.OnSubmitEanEinlagerungVe;
-
-            // Validierung der Eingaben
-            var valid = await _mdeBuilder.ValidateEvent(eventTyp, this.VENummer);
-            if (!valid)
+            finally
             {
-                await SetFocus(null);
-                return;
+                _kommissionierungEndeRunning = false;
             }
-
-            var ret = true;
-            if (this.AddKommisionierungEnde != null)
-                ret = await this.AddKommisionierungEnde(this.MdePositionPal, this.LtItem, this.LtItemAnzahl);
-
-            // A callback returning false keeps the page open and leaves ClosedTask pending.
-            if (!ret)
-                return;
-
-            await Navigation.PopAsync();
-
-            this._taskCompletionSource.SetResult(true);
         }
         
         private async Task<string> InitFieldEvent(string eventFieldName, bool addMengeParsing, string ladungstraeger)
@@ -976,11 +989,6 @@ namespace belnetor.Mde.Next.Views
             // den gleichen String würde ".7" -> 0.7M einen gültigen Beleg erfordern
             // und "100." -> 100M auch ein gültigen Beleg
 
-            var ci = (System.Globalization.CultureInfo)System.Globalization.CultureInfo.CurrentCulture.Clone();
-            // The group separator is removed from a copy of the culture, so the thousands grouping
-            // is not applied when the input is read.
-            ci.NumberFormat.NumberGroupSeparator = "";
-
             var eventNameSubmit = _mdePositionsType == MdePositionsType.Einlagerposition
                 ? BelegartenSubmitEvents.OnSubmitEanEinlagerungKomponenten
                     : BelegartenSubmitEvents.OnSubmitEanKommissionierungKomponenten;
@@ -990,7 +998,9 @@ namespace belnetor.Mde.Next.Views
             request.Ladungstraeger = ladungstraeger;
             UserInputEventWriteBackAllFields(request);
 
-            request.Input = addMengeParsing ? entry.Text.ToString(ci) : entry.Text;
+            // Decimal input is sent without the current culture's group separators.
+            var groupSeparator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator;
+            request.Input = addMengeParsing && !string.IsNullOrEmpty(groupSeparator) ? entry.Text.Replace(groupSeparator, "") : entry.Text;
             var ok = await _mdeBuilder.ValidateEvent(request);
             if (!ok)
             {
