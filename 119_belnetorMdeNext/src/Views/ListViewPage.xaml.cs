@@ -68,7 +68,7 @@ namespace belnetor.Mde.Next.Views
 
             // Completes the caller's task with whatever is selected when the page goes away, so
             // leaving without choosing yields null.
-            _taskCompletionSource.SetResult(ViewList.SelectedItem);
+            _taskCompletionSource.TrySetResult(ViewList.SelectedItem);
         }
 
         private async void ViewList_ItemSelected(object sender, SelectedItemChangedEventArgs e)
