@@ -52,15 +52,21 @@ namespace belnetor.Mde.Next.Views
         }
 
 
+        private bool _closing;
+
         protected override bool OnBackButtonPressed()
         {
             var vm = (BindingContext as MdeBaseViewModel);
             
+            // A second back press while the page is popping is ignored.
+            if (_closing)
+                return true;
+            _closing = true;
             Navigation.PopAsync();
             // Completing with null tells the awaiting caller that nothing was picked. Called a
-            // second time for the same view model, SetResult throws because the task is already
+            // second time for the same view model, TrySetResult leaves the task as it is, already
             // finished.
-            vm._taskCompletionSource.SetResult(null);
+            vm._taskCompletionSource.TrySetResult(null);
 
            // Returning true marks the back press as handled.
            return true;
