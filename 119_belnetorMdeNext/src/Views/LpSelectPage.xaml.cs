@@ -92,6 +92,7 @@ namespace belnetor.Mde.Next.Views
         protected override void OnAppearing()
         {
             base.OnAppearing();
+            this.IsBusy = false;
             this.LagerPlatz.Focus();
 
             // Selecting the existing text means a scan or keystroke replaces it instead of
@@ -128,9 +129,10 @@ namespace belnetor.Mde.Next.Views
                 // runs.
                 return true;
             }
-            finally
+            catch
             {
                 this.IsBusy = false;
+                throw;
             }
         }
     }
