@@ -138,6 +138,8 @@ namespace belnetor.Mde.Next.Views
                                         { "Kennzeichen", belegart.Kennzeichen },
                                         { "Mandant", sett.SelectedConnection.ManId }
                                     }).FirstOrDefault();
+                            if (null == belegart)
+                                return;
                             // Bit 8 of MengenVorschlagModus asks for modal article selection. Any
                             // mode value with that bit set, for example 8, 9 or 12, loads the
                             // articles first.
