@@ -129,8 +129,8 @@ namespace belnetor.Mde.Next.Views
                 List<string> list = null;
 
                 // Only the case where both documents are null is handled above. With MdeBeleg null
-                // and Sollbeleg set, this dereference throws.
-                if (MdeBeleg.ReferenzBelID == -1 && Sollbeleg != null)
+                // and Sollbeleg set, the references of Sollbeleg are listed.
+                if ((MdeBeleg == null || MdeBeleg.ReferenzBelID == -1) && Sollbeleg != null)
                 {
                     list = new List<string>();
                     foreach (var item in Sollbeleg.Positionen.SelectMany(a => a.Referenzen))
@@ -150,6 +150,7 @@ namespace belnetor.Mde.Next.Views
         }
         public bool EditMemo { get => _editMemo; set { _editMemo = value; OnPropertyChanged(); } }
         bool _editMemo;
+        private bool _closing;
         public ICommand SubmitCommand { get => _submitCommand; set { _submitCommand = value; OnPropertyChanged(); } }
         ICommand _submitCommand;
 
@@ -160,8 +161,11 @@ namespace belnetor.Mde.Next.Views
             SubmitCommand = new AsyncCommand(async () =>
             {
                 // The page is popped before the result is set, so the awaiting caller resumes
-                // after the page has left the stack. SetResult throws if the task already holds a
-                // result, so the page can be closed only once.
+                // after the page has left the stack. A second submit while the page is popping is
+                // ignored, so the page is closed only once.
+                if (_closing)
+                    return;
+                _closing = true;
                 await Navigation.PopAsync();
                 _taskCompletionSource.SetResult(Memo);
             });
