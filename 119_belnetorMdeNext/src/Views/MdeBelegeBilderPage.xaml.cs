@@ -104,9 +104,8 @@ namespace belnetor.Mde.Next.Views
 
         protected override bool OnBackButtonPressed()
         {
-            // SetResult throws if the source has already completed, so this path and Submit must
-            // not both run.
-            _taskCompletionSource.SetResult(true);
+            // This path and Submit may both run; only the first call completes the source.
+            _taskCompletionSource.TrySetResult(true);
             return base.OnBackButtonPressed();
         }
 
@@ -154,7 +153,7 @@ namespace belnetor.Mde.Next.Views
             if (_submitted) return;
             _submitted = true;
             await this.Navigation.PopAsync();
-            _taskCompletionSource.SetResult(true);
+            _taskCompletionSource.TrySetResult(true);
         }
 
         public async Task SetBilder()
@@ -210,12 +209,13 @@ namespace belnetor.Mde.Next.Views
 
         private async void TapGestureRecognizer_Tapped(object sender, EventArgs e)
         {
+            Stream stream = null;
             try
             {
                 var photo = await MediaPicker.CapturePhotoAsync(new MediaPickerOptions() { Title = "Make a picture" });
                 if (photo != null)
                 {
-                    var stream = await photo.OpenReadAsync();
+                    stream = await photo.OpenReadAsync();
                     // The stream is rewound so ReadFully starts at the first byte.
                     stream.Position = 0;
 
@@ -257,6 +257,10 @@ namespace belnetor.Mde.Next.Views
                 // Any failure during capture, reading or resizing is shown as an alert instead of
                 // escaping the async void handler.
                 await DisplayAlert("Fehler", ex.Message, "OK");
+            }
+            finally
+            {
+                stream?.Dispose();
             }
         }
 
