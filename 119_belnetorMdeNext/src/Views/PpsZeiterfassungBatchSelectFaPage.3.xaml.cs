@@ -53,7 +53,7 @@ namespace belnetor.Mde.Next.Views {
                 stacklayout14.SetValue(Xamarin.Forms.Layout.PaddingProperty, new Thickness(0.0));
                 stacklayout14.SetValue(View.MarginProperty, new Thickness(0.0));
                 stacklayout14.SetValue(StackLayout.SpacingProperty, 0.0);
-                grid9.SetValue(View.HorizontalOptionsProperty, LayoutOptions.CenterAndExpand);
+                grid9.SetValue(View.HorizontalOptionsProperty, LayoutOptions.FillAndExpand);
                 grid9.SetValue(Xamarin.Forms.Layout.PaddingProperty, new Thickness(12, 8, 12, 12));
                 grid9.SetValue(View.MarginProperty, new Thickness(0.0));
                 grid9.SetValue(Grid.RowSpacingProperty, 0.0);
