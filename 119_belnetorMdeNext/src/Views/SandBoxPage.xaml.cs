@@ -169,6 +169,8 @@ namespace belnetor.Mde.Next.Views
             SubmitMengeShownCommand = new Command(() => {
                 // A new CultureInfo built from the current name has a writable NumberFormat, so
                 // the separators can be replaced. The thread's own culture may be read-only.
+                if (string.IsNullOrEmpty(MengeShown))
+                    return;
                 var culture = System.Threading.Thread.CurrentThread.CurrentCulture.Name;
                 var cul = new CultureInfo(culture);
                 cul.NumberFormat.NumberDecimalSeparator = MengeShown;
@@ -195,15 +197,15 @@ namespace belnetor.Mde.Next.Views
                             "Got it in Value");
                     // TextBarcodeNewValue is bound two-way to the entry's TextChangedNewValue. It
                     // holds the last changed text and may differ from TextBarcode at this point.
-                    if (TextBarcodeNewValue.Contains('\u001d'))
+                    if (TextBarcodeNewValue?.Contains('\u001d') == true)
                         new MdeBaseViewModel().ShowSuccess(
                             "Got it in New Value");
                     else
                         new MdeBaseViewModel().ShowInfo("nothing");
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
-
+                    new MdeBaseViewModel().ShowError(ex.Message);
                 }
 
             });
