@@ -32,10 +32,10 @@ namespace belnetor.Mde.Next.Views
 
             if (string.IsNullOrEmpty(vm.Password) && vm.PasswordVisible)
                 element = Password;
-            // Unlike the Password check, this does not test ChangePasswordVisible, so an empty
-            // NewPassword is chosen even while that field is hidden.
-            element ??= string.IsNullOrEmpty(vm.NewPassword) ? NewPassword : null;
-            element ??= string.IsNullOrEmpty(vm.ConfirmNewPassword) ? ConfirmNewPassword : null;
+            // Like the Password check, these test ChangePasswordVisible, so an empty
+            // change-password field is skipped while it is hidden.
+            element ??= string.IsNullOrEmpty(vm.NewPassword) && vm.ChangePasswordVisible ? NewPassword : null;
+            element ??= string.IsNullOrEmpty(vm.ConfirmNewPassword) && vm.ChangePasswordVisible ? ConfirmNewPassword : null;
             // SubmitButton is the fallback, so element is never null when Focus is called.
             element ??= SubmitButton;
 
