@@ -80,6 +80,9 @@ namespace belnetor.Mde.Next.Views
         {
             // Returning true marks the back press as handled, so the page is popped here rather
             // than by the platform.
+            if (_submitted)
+                return true;
+            _submitted = true;
             base.OnBackButtonPressed();
             Navigation.PopAsync();
             // Null tells the caller the page was cancelled. A second SetResult would throw, so
