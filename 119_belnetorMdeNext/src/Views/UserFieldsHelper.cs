@@ -36,11 +36,6 @@ namespace belnetor.Mde.Next.Views
         public StackLayout _userStack { get; }
         public IEnumerable<MdeBelegartenUserFieldsItem> UserFields2Show { get; set; }
         /// <summary>
-        /// Prevents the unfocus and submit commands, which are the same command, from running one
-        /// entry's events twice at once.
-        /// </summary>
-        private bool inSubmit = false;
-        /// <summary>
         /// Shared by all checkboxes and text entries of this helper, so their server events run one
         /// after another.
         /// </summary>
@@ -210,6 +205,8 @@ namespace belnetor.Mde.Next.Views
                 MainFrameBorderColor = (Color)Application.Current.Resources["Blue"],
                 ActiveBorderColor = (Color)Application.Current.Resources["BlueDarkest"],
             };
+            // Each entry has its own flag, so events of one entry do not skip those of another.
+            var inSubmit = false;
             // Runs user input, then submit validation; SubmitCommand below is the same command, so
             // Enter and losing focus behave alike.
             iconEntry.UnfocusedCommand = new AsyncCommand(async () =>
@@ -234,7 +231,7 @@ namespace belnetor.Mde.Next.Views
                     // aufrufen userinput        
                     var userInputRequest = _mdeBuilder._belegartenEventsService.GetRequest(_mdeBuilder, _mdeBelegPosition);
                     userInputRequest.EventName = $"{BelegartenUserInputEvents.UserInputUserfield}.{_className}.{field.Field}";
-                    userInputRequest.Input = (field.Type == UserDefinedFieldTypEnum.Decimal) ? iconEntry.Text.ToString(ci) : iconEntry.Text;
+                    userInputRequest.Input = (field.Type == UserDefinedFieldTypEnum.Decimal) ? iconEntry.Text?.ToString(ci) : iconEntry.Text;
                     var response = await _mdeBuilder.ProcessUserInputEvent(userInputRequest);
                     if (response != null && !string.IsNullOrWhiteSpace(response.Input))
                     {
