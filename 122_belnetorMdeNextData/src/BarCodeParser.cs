@@ -78,7 +78,13 @@ namespace belnetor.Mde.Next.Data
                 if (text.Length == 4)
                     return DateTime.ParseExact(text, "yyMM", System.Globalization.CultureInfo.InvariantCulture);
                 if (text.Length == 6)
-                    return DateTime.ParseExact(text, "yyMMdd", System.Globalization.CultureInfo.InvariantCulture);
+                {
+                    if (text.EndsWith("00") && DateTime.TryParseExact(text.Substring(0, 4), "yyMM", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out DateTime month))
+                        return month.AddMonths(1).AddDays(-1);
+                    if (DateTime.TryParseExact(text, "yyMMdd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out DateTime day))
+                        return day;
+                    return null;
+                }
 
                 if (DateTime.TryParse(text, out DateTime date))
                     return date;
@@ -135,11 +141,11 @@ namespace belnetor.Mde.Next.Data
                 retVal.Menge = this.Gewicht.GetValueOrDefault() * me.Umrechungsfaktor;
 
             }
-            // Base quantity is taken from the weight times the entry unit's factor, while the
-            // quantity uses the base unit's factor.
+            // Base quantity is taken from the weight times the base unit's factor, and the
+            // quantity is derived from the same value.
             if (basisMe.IstGewichtseinheit && this.Gewicht.HasValue)
             {
-                retVal.MengeBasis = this.Gewicht.GetValueOrDefault() * me.Umrechungsfaktor;
+                retVal.MengeBasis = this.Gewicht.GetValueOrDefault() * basisMe.Umrechungsfaktor;
                 retVal.Menge = mdePos.MengenCalculator.GetMenge(this.Gewicht.GetValueOrDefault() * basisMe.Umrechungsfaktor, mdePos.MengeArt.GetValueOrDefault());
             }
             if (string.IsNullOrWhiteSpace(this.Seriennummer) == false)
