@@ -73,7 +73,7 @@ namespace belnetor.Mde.Next.Data
                 tsql += ", isnull(b.lagerplatzid, @platzId) PlatzID";
             tsql += ", SUM(b.MengeBasis) Bestand ";
             tsql += DatabaseState.HasRvb
-                ? ", c.USER_ErstelltDatum ErstelltDatum, c.USER_ChargeExtern , c.abaFreigabeStatus FreigabeStatus "
+                ? ", c.USER_ErstelltDatum ErstelltDatum, c.USER_ChargeExtern ChargeExtern, c.abaFreigabeStatus FreigabeStatus "
                 : ", 3 as FreigabeStatus ";
             tsql += @" from ELBELORChargen c
                    left join abavwMdeArtikelBestand b with(readuncommitted)
