@@ -14,8 +14,8 @@ namespace belnetor.Mde.Next.Data.Data
             // open-ended; the version is joined as Major.Minor.Build.Revision.
             var query = " SELECT TOP(1) CONCAT(Major, '.', Minor, '.', Build, '.', Revision) AS Version " +
                       "FROM abaMdeGeraeteSetup with (readuncommitted) WHERE " +
-                      " (GueltigVon <= CONVERT(DATE, GETDATE()) AND (GueltigBis >= CONVERT(DATE, GETDATE())) OR GueltigBis IS NULL) AND (FileType='APK') " +
-                      " ORDER BY GueltigBis DESC, Major, Minor, Build, Revision DESC";
+                      " (GueltigVon <= CONVERT(DATE, GETDATE()) AND (GueltigBis >= CONVERT(DATE, GETDATE()) OR GueltigBis IS NULL)) AND (FileType='APK') " +
+                      " ORDER BY GueltigBis DESC, Major DESC, Minor DESC, Build DESC, Revision DESC";
 
             // PostgreSQL has no table hint, so it is stripped there; the rest of the text is sent
             // unchanged.
@@ -27,10 +27,10 @@ namespace belnetor.Mde.Next.Data.Data
 
         public static byte[] GetMdeAPK(IDbConnection conn, IDbTransaction trans)
         {
-            // Uses the same validity filter as the version query but a shorter ordering, so with
-            // several valid rows the package may come from a different row than the version.
-            var query = "SELECT TOP(1) [File] FROM abaMdeGeraeteSetup with (readuncommitted) WHERE  (GueltigVon <= CONVERT(DATE, GETDATE()) AND (GueltigBis >= CONVERT(DATE, GETDATE())) OR GueltigBis IS NULL) " +
-                      " AND (FileType='APK') ORDER BY GueltigBis DESC, Revision DESC";
+            // Uses the same validity filter and ordering as the version query, so the package
+            // comes from the same row as the reported version.
+            var query = "SELECT TOP(1) [File] FROM abaMdeGeraeteSetup with (readuncommitted) WHERE  (GueltigVon <= CONVERT(DATE, GETDATE()) AND (GueltigBis >= CONVERT(DATE, GETDATE()) OR GueltigBis IS NULL)) " +
+                      " AND (FileType='APK') ORDER BY GueltigBis DESC, Major DESC, Minor DESC, Build DESC, Revision DESC";
 
             if (conn.DBEngine() == DatabaseEngine.Sqlite)
                 query = query.Replace("with (readuncommitted)", "");
