@@ -74,8 +74,8 @@ namespace belnetor.Mde.Next.Data
             string stmt;
             if (conn.DBEngine() == DatabaseEngine.SQLite)
             {
-                // "top" is SQL Server syntax, yet this SQLite branch uses it too.
-                stmt = "select top 500 b.Mandant, b.BelID, b.Projekt as Projektnummer, b.Artikelnummer, b.AuspraegungID, b.Matchcode, b.PlatzID, b.Fertigungmenge, " +
+                // SQLite has no "top"; the row limit is appended after the filter clauses.
+                stmt = "select b.Mandant, b.BelID, b.Projekt as Projektnummer, b.Artikelnummer, b.AuspraegungID, b.Matchcode, b.PlatzID, b.Fertigungmenge, " +
                     "b.Istmenge, @mitarbeiterNummer as Mitarbeiternummer from ELBELORPpsFaBelege as b " +
                     "where b.Mandant = @manId and b.IstBeendet = 0 and b.IstEingelastet = -1";
             }
@@ -91,6 +91,8 @@ namespace belnetor.Mde.Next.Data
                 // example "12" finds order 3120.
                 stmt += " and (b.Matchcode like @input or b.Projekt like @input or cast(b.BelId as varchar(100)) like @input)";
             }
+            if (conn.DBEngine() == DatabaseEngine.SQLite)
+                stmt += " limit 500";
             // With an empty search the parameter is "%%" but goes unused, since no clause is
             // added.
             var input = "%" + search + "%";
