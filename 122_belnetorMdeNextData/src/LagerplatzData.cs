@@ -191,16 +191,17 @@ namespace belnetor.Mde.Next.Data
     }
 
     /// <summary>
-    /// One cache per connection name; if two callers race, the first added entry stays and the
+    /// One cache per connection name and Mandant; if two callers race, the first added entry stays and the
     /// other instance is returned only to its caller.
     /// </summary>
     public static class LagerplaetzeCache {
         static readonly ConcurrentDictionary<string, LagerplatzDataCache> _cache = new ConcurrentDictionary<string, LagerplatzDataCache>();
 
         public static LagerplatzDataCache Get(string dataConnName, IDbConnection conn, IDbTransaction trans, short manId) {
-            if (_cache.TryGetValue(dataConnName, out LagerplatzDataCache lpCache)) return lpCache;
-            var lpdc = LagerplatzDataCache.Instance(conn, trans, manId);
-            _cache.TryAdd(dataConnName, lpdc);
+            var key = dataConnName + "|" + manId;
+            if (_cache.TryGetValue(key, out LagerplatzDataCache lpCache)) return lpCache;
+            var lpdc = LagerplatzDataCache.Load(conn, trans, manId);
+            _cache.TryAdd(key, lpdc);
             return lpdc;
         }
     }
@@ -227,6 +228,10 @@ namespace belnetor.Mde.Next.Data
                 }
             }
             return _instance;
+        }
+
+        internal static LagerplatzDataCache Load(IDbConnection conn, IDbTransaction trans, short manId) {
+            return new LagerplatzDataCache(GetLagerplaetze(conn, trans, manId));
         }
 
         static List<LagerplaetzeItem> GetLagerplaetze(IDbConnection conn, IDbTransaction trans, short manId) {
@@ -256,10 +261,10 @@ namespace belnetor.Mde.Next.Data
 
             var isIntSearch = int.TryParse(input.Search, out var platzId);
             if (isIntSearch && platzId > 0) {
-                result = _instance.Lagerplaetze.Where(a => a.PlatzID == platzId);
+                result = Lagerplaetze.Where(a => a.PlatzID == platzId);
             }
             if (!result.Any()) {
-                result = string.IsNullOrWhiteSpace(input.Search) ? _instance.Lagerplaetze : _instance.Lagerplaetze.Where(a => a.Kurzbezeichnung.Contains(input.Search));
+                result = string.IsNullOrWhiteSpace(input.Search) ? Lagerplaetze : Lagerplaetze.Where(a => a.Kurzbezeichnung.Contains(input.Search));
             }
 
             var resultsPaged = new SearchResult<LagerplaetzeItem>() { Page = input.Page == 0 ? 1 : input.Page, PageSize = input.PageSize, TotalItems = result.Count() };
