@@ -23,10 +23,11 @@ namespace belnetor.Mde.Next.Data
         {
             get 
             {
-                // This branch covers a Status of null or 0, and any IstVerarbeitet other than -1.
+                // This branch covers a Status of null or 0, and any IstVerarbeitet other than -1,
+                // except a Status of 1 with IstVerarbeitet 0, which is an error.
                 // In it, only IstVerarbeitet equal to 0 means not processed, and every other
                 // value, including 1, counts as processed.
-                if (Status.GetValueOrDefault() == 0 || IstVerarbeitet != -1)
+                if (Status.GetValueOrDefault() == 0 || (IstVerarbeitet != -1 && (Status != 1 || IstVerarbeitet != 0)))
                 {
                     if (IstVerarbeitet == 0)
                         return BelegStatus.NichtVerarbeitet;
