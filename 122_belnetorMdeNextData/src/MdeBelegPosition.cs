@@ -343,7 +343,7 @@ public class MdeBelegPosition : UserDefinedFieldEntityBase
     /// <summary>
     /// MemberwiseClone shares every reference field, so user-defined fields are cloned and both
     /// child lists replaced. A shallow clone has empty Ladungstraeger and Referenzen. In a deep
-    /// clone the child copies get this instance as Parent, not the clone. SubPositionen,
+    /// clone the child copies get the clone as Parent. SubPositionen,
     /// GescanntePositionen, Bilder and Parameters stay shared.
     /// </summary>
     public MdeBelegPosition Clone(bool deep = true)
@@ -356,13 +356,13 @@ public class MdeBelegPosition : UserDefinedFieldEntityBase
         foreach (var ld in Ladungstraeger)
         {
             var ldclone = ld.Clone();
-            ldclone.Parent = this;
+            ldclone.Parent = ret;
             ret.Ladungstraeger.Add(ldclone);
         }
         foreach (var bpr in Referenzen)
         {
             var bprclone = bpr.Clone();
-            bprclone.Parent = this;
+            bprclone.Parent = ret;
             ret.Referenzen.Add(bprclone);
         }
         return ret;
