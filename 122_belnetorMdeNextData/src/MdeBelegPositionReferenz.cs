@@ -302,10 +302,8 @@ namespace belnetor.Mde.Next.Data
                 p.ReferenzBelPosStID = ReferenzBelPosStID;
                 p.MdeBelPosPalID = palId;
 
-                int refBelPosPalColliId = 0;
                 foreach (var coll in p.Collies)
                 {
-                    refBelPosPalColliId++;
                     coll.Mandant = Mandant;
                     coll.MdeBelID = MdeBelID;
                     coll.MachineID = MachineID;
@@ -315,11 +313,10 @@ namespace belnetor.Mde.Next.Data
                     coll.ReferenzBelPosStID = ReferenzBelPosStID;
                     coll.MdeBelPosPalID = p.MdeBelPosPalID;
                     // A package number already above 0 is kept and only 0 or negative numbers are
-                    // filled with the running count, so numbers can repeat: kept numbers 2 and 1
-                    // would both be followed by later counts 3, but a kept 2 in first place and a
-                    // new one in second place both become 2.
+                    // filled with the next number above the highest one on this pallet, so numbers
+                    // do not repeat.
                     if (!(coll.MdeBelPosPalColliID > 0))
-                        coll.MdeBelPosPalColliID = refBelPosPalColliId;
+                        coll.MdeBelPosPalColliID = p.Collies.Max(x => x.MdeBelPosPalColliID > 0 ? x.MdeBelPosPalColliID : 0) + 1;
                 }
             }
 
@@ -345,13 +342,14 @@ namespace belnetor.Mde.Next.Data
         /// </summary>
         public void ResetMenge()
         {
-            // Only quantities, batches, serials and pallets are cleared; the Collies list and
-            // MengeVerarbeitet keep their values.
+            // Quantities, batches, serials, pallets and packages are cleared; MengeVerarbeitet
+            // keeps its value.
             Menge = 0;
             MengeBasis = 0;
             Chargen = new List<MdeBelegPositionReferenzCh>();
             Serien = new List<MdeBelegPositionReferenzSn>();
             Paletten = new List<MdeBelegPositionReferenzPal>();
+            Collies = new List<MdeBelegPositionReferenzColli>();
         }
 
         /// <summary>
