@@ -123,10 +123,11 @@ namespace belnetor.Mde.Next.Data
                                         inner join abaMdeBelegartenUserFavoriten bf on b.Kennzeichen = bf.Kennzeichen
                                 where b.Aktiv = -1
                                     and bf.UserName = @userName 
+                                    and bf.Mandant = @Mandant
                                     and bf.Typ = @Typ
                                 order by bf.SortierIndex";
 
-            IEnumerable<MdeBelegartenItem> belegarten = conn.Query<MdeBelegartenItem>(sql, new { userName, Typ = FavoritTyp.Belegart }, trans);
+            IEnumerable<MdeBelegartenItem> belegarten = conn.Query<MdeBelegartenItem>(sql, new { userName, Mandant = manId, Typ = FavoritTyp.Belegart }, trans);
 
             return GetMdeBelegartenWithDetails(conn, trans, manId, userName, arbeitsplatz, belegarten);
         }
