@@ -13,7 +13,7 @@ namespace belnetor.Mde.Next.Data
             // Rows for this Kennzeichen and for '*' are grouped together, so a procedure defined
             // under both runs once; the read ignores uncommitted-lock waits and may see
             // uncommitted rows.
-            const string clause = "select Mandant, Max(Kennzeichen), Priority, Event, StoredProcedure from abaMdeBelegartenEvents with (readuncommitted) where Mandant = @manId and (Kennzeichen = @kennzeichen or Kennzeichen = '*') and Event = @eventName and Aktiv = -1 group by Mandant, Priority, Event, StoredProcedure  order by priority ";
+            const string clause = "select Mandant, Max(Kennzeichen) Kennzeichen, Priority, Event, StoredProcedure from abaMdeBelegartenEvents with (readuncommitted) where Mandant = @manId and (Kennzeichen = @kennzeichen or Kennzeichen = '*') and Event = @eventName and Aktiv = -1 group by Mandant, Priority, Event, StoredProcedure  order by priority ";
             IEnumerable<MdeBelegartenEventItem> events = conn.Query<MdeBelegartenEventItem>(clause, new { manId, kennzeichen, eventName }, trans);
 
             return events;
