@@ -55,13 +55,20 @@ namespace belnetor.Mde.Next.Data
                 batchItem.BatchId = Guid.NewGuid().ToString();
             }
 
+            long lastId = 0;
             foreach (var item in batchItem.Rueckmeldungen)
             {
                 item.BatchId = batchItem.BatchId;
-                // A zero id marks a new row; ids come from the current time, so two rows stamped
-                // within the same clock tick can get the same id.
+                // A zero id marks a new row; ids come from the current time, and a row stamped
+                // within the same clock tick as the previous one gets the next higher id.
                 if(item.MdeRueckMeldungID == 0)
-                    item.MdeRueckMeldungID = DateTime.Now.ToLongStamp();
+                {
+                    var id = DateTime.Now.ToLongStamp();
+                    if (id <= lastId)
+                        id = lastId + 1;
+                    lastId = id;
+                    item.MdeRueckMeldungID = id;
+                }
             }
 
             var sql = $"delete from abaMdeRueckMeldungen where Mandant = @manId and BatchId = @batchId";
