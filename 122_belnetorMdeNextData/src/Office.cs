@@ -32,7 +32,7 @@ namespace belnetor.Mde.Next.Data
 		/// </summary>
 		public MengePosition Clone()
 		{
-			var retVal = new MengePosition();
+			var retVal = new MengePosition() { LagerPlatzId = this.LagerPlatzId };
 			retVal.Merge(this);
 			return retVal;
 		}
@@ -88,7 +88,7 @@ namespace belnetor.Mde.Next.Data
 				}
 				else
 				{
-					SerienNrn.Add(snr.ToLower(), new SerienNrPosition() { SerienNr = snr });
+					AddSerienNr(snr);
 				}
 			}
 			// Returns the argument, not this instance.
