@@ -108,10 +108,10 @@ namespace belnetor.Mde.Next.Data
         /// <returns></returns>
         public static IEnumerable<PalettenItem> Get(IDbConnection conn, IDbTransaction trans, short manId, long versandeinheit, short? belegJahr = null)
         {
-            // Both field lists are read with the PalettenItem class name, so the positions are
-            // also read with the pallet's user fields.
+            // Each field list is read with its own class name, so the positions are read with
+            // the position's user fields.
             var paletteUserFielList = conn.GetUserDefinedFields(trans, new PalettenItem().UserDefinedFieldsClassName);
-            var palPosUserFielList = conn.GetUserDefinedFields(trans, new PalettenItem().UserDefinedFieldsClassName);
+            var palPosUserFielList = conn.GetUserDefinedFields(trans, new PalettenPosItem().UserDefinedFieldsClassName);
             var spn = "abaProcMdeGetPalette";
             // SQLite has no stored procedures, so there the same six result sets come from the
             // text batch in GetSqliteSelect.
@@ -135,7 +135,7 @@ namespace belnetor.Mde.Next.Data
                     @Mandant = manId,
                     @Versandeinheit = versandeinheit,
                     @Belegjahr = belegJahr
-                }, null, null, ct))
+                }, trans, null, ct))
             {
                 // The read order must match the order of the selects: pallets, carriers,
                 // positions, batches, serial numbers, scans.
@@ -154,9 +154,9 @@ namespace belnetor.Mde.Next.Data
             }
 
             var locations = new List<LagerplaetzeItem>();
-            // Each distinct location is loaded once; an unknown ID, including 0 for a missing one,
+            // Each distinct location is loaded once; a missing one (ID 0) is skipped, an unknown ID
             // throws ArgumentException.
-            foreach (var lagPlatzId in palettes.Select(a => a.LagerplatzID.GetValueOrDefault()).Distinct())
+            foreach (var lagPlatzId in palettes.Select(a => a.LagerplatzID.GetValueOrDefault()).Where(id => id != 0).Distinct())
             {
                 var lagerPlatz = LagerplatzData.Get(conn, trans, manId, lagPlatzId)
                     ?? throw new System.ArgumentException(string.Format("Palette.Lagerplatz = {0}", lagPlatzId));
@@ -205,9 +205,9 @@ namespace belnetor.Mde.Next.Data
             foreach (var item in result)
             {
                 var pal = item;
-                // Stops at a pallet with no parent, or one whose parent is itself. A parent
-                // already in the cache makes GetVaterHead throw on the duplicate key.
-                while (pal.VaterVersandeinheit.GetValueOrDefault() > 0 && pal.VaterVersandeinheit != pal.Versandeinheit)
+                // Stops at a pallet with no parent, one whose parent is itself, or one whose parent
+                // is already in the cache (its chain is walked from there).
+                while (pal != null && pal.VaterVersandeinheit.GetValueOrDefault() > 0 && pal.VaterVersandeinheit != pal.Versandeinheit)
                 {
                     pal = GetVaterHead(conn, trans, pal, dic);
                 };
@@ -240,7 +240,8 @@ namespace belnetor.Mde.Next.Data
                 };
             var result = conn.SelectByKey<PalettenItem>(prms, trans);
 
-            // Add throws when the key exists, so each parent may be fetched only once per call.
+            // A parent already in the cache is not added again; null tells the caller to stop.
+            if (cache.ContainsKey(result.CollectionKey)) return null;
             cache.Add(result.CollectionKey, result);
 
             return result;
@@ -260,14 +261,15 @@ namespace belnetor.Mde.Next.Data
             {
                 // Reuses the cached instance so that a pallet has one object no matter which path
                 // reached it.
-                if (!cache.ContainsKey(item.CollectionKey)) cache.Add(item.CollectionKey, item);
+                var isNew = !cache.ContainsKey(item.CollectionKey);
+                if (isNew) cache.Add(item.CollectionKey, item);
                 var pal = cache[item.CollectionKey];
                 palette.ChildPaletten.Add(pal);
                 pal.VaterPalette = palette;
 
-                // Recurses with the freshly read item, not the cached instance; a cycle between
-                // pallets never ends.
-                GetChildPalettenHeads(conn, trans, item, cache);
+                // Recurses only into newly cached pallets; cached ones are expanded by the caller's
+                // loop or at their first insertion.
+                if (isNew) GetChildPalettenHeads(conn, trans, pal, cache);
             }
         }
 
