@@ -153,9 +153,9 @@ case
                 "and tp.AuspraegungID = @auspraegungId " +
                     // wegen des Rundungsfehlers Null setzen
                 "and tp.Mengebasis > 0;";
-            // Positions are also read here with the pallet's user field list.
+            // Positions are read here with their own user field list.
             var paletteUserFielList = conn.GetUserDefinedFields(trans, new PalettenItem().UserDefinedFieldsClassName);
-            var palPosUserFielList = conn.GetUserDefinedFields(trans, new PalettenItem().UserDefinedFieldsClassName);
+            var palPosUserFielList = conn.GetUserDefinedFields(trans, new PalettenPosItem().UserDefinedFieldsClassName);
 
             List<PalettenItem> palettes;
             List<PalettenLadungstraegerItem> ladungstraegern;
@@ -164,7 +164,7 @@ case
             List<PalettenPosSerienNrItem> serien;
             List<GescanntePositionItem> gescanntePositions;
 
-            // Unlike the other reads, the transaction is not passed to this call.
+            // As with the other reads, the transaction is passed to this call.
             using (var reader = conn.ExecuteReader(
                 getPalBest, new
                 {
@@ -172,7 +172,7 @@ case
                     @artikelnummer = artikelnummer,
                     @auspraegungId = auspraegungId,
                     @platzId = platzId
-                }))
+                }, trans))
             {
                 // The read order must match the order of the selects in getPalBest.
                 palettes = reader.ReadWithUserFields<PalettenItem>(paletteUserFielList).ToList();
