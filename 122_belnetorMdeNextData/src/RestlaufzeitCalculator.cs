@@ -13,10 +13,10 @@ namespace belnetor.Mde.Next.Data
 			if (mode == RestlaufzeitMode.None || mode == RestlaufzeitMode.Verfallsdatum)
 				return verfallsDatum;
 
-			// Reads the mode from a user-defined field; GetValue<short>().Value assumes the field
-			// holds a value.
-			var modus = (VerweildauerModus)art.UserDefinedFields["USER_VerweildauerModus"].GetValue<short>().Value;
-			if (modus == VerweildauerModus.None)
+			// Reads the mode from a user-defined field; an empty field counts as no dwell-time
+			// mode.
+			var modus = (VerweildauerModus?)art.UserDefinedFields["USER_VerweildauerModus"].GetValue<short>();
+			if (modus == null || modus == VerweildauerModus.None)
 				return verfallsDatum;
 
 			var hersteller = art.UserDefinedFields["USER_VerweildauerHersteller"].GetValue<int>();
@@ -53,8 +53,8 @@ namespace belnetor.Mde.Next.Data
 					break;
 			}
 
-			// A missing base date falls back to DateTime's default value before days are added.
-			return basisDatum.GetValueOrDefault().AddDays(restlaufzeit * vorzeichen);
+			// A missing base date yields no last delivery date.
+			return basisDatum?.AddDays(restlaufzeit * vorzeichen);
 		}
 	}
 }
