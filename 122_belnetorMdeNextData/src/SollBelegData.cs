@@ -49,10 +49,10 @@ namespace belnetor.Mde.Next.Data
 
         var beleg = conn.QueryFirstOrDefault<MdeBeleg>(sql, new { manId, sessionId, machineId, mdeBelId }, trans) ?? throw new NotFoundException("Sollbeleg not found!");        
 
-        // A lock is refused only when another user's name is in InBearbeitung; the check is a
-        // case-insensitive substring match, so the same user may lock again. The whole list is
+        // A lock is refused only when another user's name is in InBearbeitung; the check compares
+        // the comma-separated entries trimmed and case-insensitive, so the same user may lock again. The whole list is
         // then replaced by this user alone, not appended.
-        if (!string.IsNullOrWhiteSpace(beleg.InBearbeitung) && !beleg.InBearbeitung.ToLower().Contains(user.ToLower()))
+        if (!string.IsNullOrWhiteSpace(beleg.InBearbeitung) && !beleg.InBearbeitung.Split(',').Select(x => x.Trim().ToLower()).Contains(user.ToLower()))
           throw new Exception($"Sollbeleg durch Benutzer {beleg.InBearbeitung} gesperrt!");
 
         beleg.InBearbeitung = user;
@@ -101,7 +101,7 @@ namespace belnetor.Mde.Next.Data
 
         // Same rule as for documents: another user's name blocks, the same user may lock again,
         // and the list is replaced by this user.
-        if (!string.IsNullOrWhiteSpace(beleg.InBearbeitung) && !beleg.InBearbeitung.ToLower().Contains(user.ToLower()))
+        if (!string.IsNullOrWhiteSpace(beleg.InBearbeitung) && !beleg.InBearbeitung.Split(',').Select(x => x.Trim().ToLower()).Contains(user.ToLower()))
           throw new Exception($"Sollbeleg durch Benutzer {beleg.InBearbeitung} gesperrt!");
 
         beleg.InBearbeitung = user;
@@ -212,7 +212,7 @@ namespace belnetor.Mde.Next.Data
       {
         { "Kennzeichen", mdeBelegkennzeichen }
 
-      });      
+      }, trans);      
 
       // Without a source view for open documents there is nothing to query, so the request fails
       // with the type's identifier in the message.
