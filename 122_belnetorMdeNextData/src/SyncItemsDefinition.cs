@@ -68,7 +68,7 @@ namespace belnetor.Mde.Next.Data
             new SyncItemDefinition { Table = "ELBELORPpsArtikelSplit", ItemType = typeof(PpsArtikelSplitItem), HierarchieLevel = 0 },
             new SyncItemDefinition { Table = "ELBELORPpsStillstandsbegruendungen", ItemType = typeof(PpsStillstandsbegruendungenItem), HierarchieLevel = 0 },
             new SyncItemDefinition { Table = "ELBELORVarianten", ItemType = typeof(VariantenItem), HierarchieLevel = 0, IgnoreOnline = true },
-            new SyncItemDefinition { Table = "ELBELORVariantenAnzeigeTexte", ItemType = typeof(VariantenAnzeigeTexteItem), HierarchieLevel = 2, IgnoreOnline = true },
+            new SyncItemDefinition { Table = "ELBELORVariantenAnzeigeTexte", ItemType = typeof(VariantenAnzeigeTexteItem), HierarchieLevel = 1, IgnoreOnline = true },
             new SyncItemDefinition { Table = "USysClassFields", ItemType = typeof(USysClassFieldsItem), HierarchieLevel = 0 },
             new SyncItemDefinition { Table = "USysUserdefinedGroups", ItemType = typeof(USysUserdefinedGroupsItem), HierarchieLevel = 0 },
             new SyncItemDefinition { Table = "ELBELORMandantenPerioden", ItemType = typeof(MandantenPeriodenItem), HierarchieLevel = 0 },
