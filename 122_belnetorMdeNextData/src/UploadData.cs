@@ -12,12 +12,14 @@ namespace belnetor.Mde.Next.Data
         /// <summary>
         /// Saves one upload in a single transaction. A caller-supplied transaction is used as is
         /// and neither committed nor rolled back here; otherwise one is started, committed on
-        /// success and rolled back on failure. The connection is always closed at the end.
+        /// success and rolled back on failure. The connection is closed at the end unless the
+        /// caller supplied the transaction.
         /// </summary>
         public static void Save(IDbConnection conn, IDbTransaction trans, short manId, UploadDataset upload)
         {
             var cmds = new List<CommandDefinition>();
             var commit = false;
+            var callerTrans = trans != null;
             try
             {
                 if (conn.State != ConnectionState.Open)
@@ -31,6 +33,7 @@ namespace belnetor.Mde.Next.Data
 
                 // Referenced documents are marked processed only when the new document has a
                 // reference and asks for the target document to be printed.
+                if (upload.MdeBelege != null)
                 foreach (var beleg in upload.MdeBelege.Where(a => (a.ReferenzMdeBelId != 0 && (a.ZielbelegDrucken.GetValueOrDefault() == 1))))
                     cmds.Add(new CommandDefinition(
                             "Update abaMdeBelege set IstVerarbeitet = -1, IstBearbeitet = -1 where Mandant = @Mandant " +
@@ -45,6 +48,7 @@ namespace belnetor.Mde.Next.Data
 
                 GescanntePositionenData.Save(conn, trans, upload.GescanntePositionen);
                 
+                if (upload.MdeRueckmeldungen != null)
                 foreach (var ru in upload.MdeRueckmeldungen)
                     MdeRueckmeldungenData.InsertFaBelegeZeits(conn, trans, manId, ru);
 
@@ -89,7 +93,8 @@ namespace belnetor.Mde.Next.Data
                         trans.Dispose();
                     }
                 }
-                conn.Close();
+                if (!callerTrans)
+                    conn.Close();
             }
         }
     }
