@@ -118,7 +118,7 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.RealTimeData.Helpers
                                 // The "dummy" value only makes HasValue() true, so that
                                 // SetGarritixProperty later rebuilds the value from the typed fields;
                                 // the text itself is never read back.
-                                wrapper = new GarritixPropertyObjectWrapper(name, "dummy");
+                                wrapper = new GarritixPropertyObjectWrapper(name, bedarfsDecker == null ? null : "dummy");
                                 break;
                             case "abaVerfuegbarkeitBedarfsdeckerRequest":
                                 BedarfsDeckerRequest = (BedarfsDeckerRequest)garritixProperties.ObjectValues[name];
