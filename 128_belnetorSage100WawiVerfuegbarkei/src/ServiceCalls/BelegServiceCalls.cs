@@ -599,9 +599,9 @@ namespace belnetor.Sage100.Wawi.Verfuegbarkeit.RealTimeData.ServiceCalls
                 // exists, nothing stays selected.
                 pos.Bag.ShortValues["IsSelected"] = (short)0;
 
-                // The next line is found by ordinal string comparison of position numbers, so "10"
-                // sorts before "9". Only item lines in enumeration order are considered.
-                var position = belegProxyServiceCall.Beleg.PositionenArtikel().FirstOrDefault(p => string.Compare(p.Positionsnummer, pos.Positionsnummer) > 0);
+                // The next line is the first item line after the current one in enumeration order.
+                // Only item lines are considered.
+                var position = belegProxyServiceCall.Beleg.Positionen.SkipWhile(p => p != pos).Skip(1).FirstOrDefault(p => p.Positionstyp == Positionstyp.Artikel);
 
                 if (position == null)
                     return;
