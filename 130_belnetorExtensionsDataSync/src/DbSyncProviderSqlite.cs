@@ -188,6 +188,7 @@ namespace belnetor.Extensions.DataSync
             {
                 Debug.WriteLine(defData.Table);
                 Debug.WriteLine(ex.Message);
+                throw;
             }
         }
     }
