@@ -27,7 +27,7 @@ namespace belnetor.Extensions.DataSync
         }
         static string GetKey(string key, string app, string version)
         {
-            return $"{key}_{app}";
+            return $"{key}_{app}_{version}";
         }
         public static IEnumerable<SyncVersionTemplate> GetSyncTemplateVersions(IDbConnection conn, IDbTransaction trans)
         {
@@ -46,7 +46,7 @@ namespace belnetor.Extensions.DataSync
             if (!refreshCache && _cache.TryGetValue(key, out SyncVersionTemplate template))
                 return template;
 
-            var sql = "select *, convert(bigint, @@DBTS) Bookmark from abaSyncVersionTemplate where AppName = @appName";
+            var sql = "select *, convert(bigint, @@DBTS) Bookmark from abaSyncVersionTemplate where AppName = @appName and AppVersion = @appVersion";
             var result = conn.QueryFirstOrDefault<SyncVersionTemplate>(sql, new { appName = appName, appVersion = appVersion }, trans);
             if (result == null)
             {
@@ -145,7 +145,7 @@ namespace belnetor.Extensions.DataSync
         }
         static string CreateSyncBookmarkTableScriptSqlite()
         {
-            return "create table abaSyncBookmark(AppId int not null, Bookmark text null, DbOverwriteBookmark int null, LastSync int null, primary key(Property))";
+            return "create table abaSyncBookmark(AppId int not null, Bookmark text null, DbOverwriteBookmark int null, LastSync int null, primary key(AppId))";
         }
         public static IEnumerable<string> GetCreateDbScript(IDbConnection conn, IDbTransaction trans, string appName, string appVersion, DatabaseEngine dbEngine)
         {
