@@ -65,7 +65,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung
                     filterBelIDBis = null;
                 // A variant without an article number has no meaning, so variant 0 or no article
                 // drops the variant filter.
-                if (string.IsNullOrEmpty(filterArtikelnummer) && templateVariant.GetValueOrDefault() == 0)
+                if (string.IsNullOrEmpty(filterArtikelnummer) || templateVariant.GetValueOrDefault() == 0)
                     templateVariant = null;
 
                 // Empty entries are removed before new ones are inserted.
