@@ -57,7 +57,7 @@ namespace belnetor.Sage100.Konditionen.Pelriro {
             }
 
             // Rows with OpVzt and carry-forward set come first.
-            query += " ORDER BY OpVzt DESC, Saldovortrag DESC";
+            query += " ORDER BY OpVzt ASC, Saldovortrag ASC";
 
 
             // The account presets, not the account numbers, are bound to SollKto and HabenKto.
