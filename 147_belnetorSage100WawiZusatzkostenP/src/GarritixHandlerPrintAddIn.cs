@@ -76,7 +76,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Print
                 }
 
                 // At the footer, the document's costs are loaded and written under printIndex. Any
-                // failure is swallowed so printing continues.
+                // failure is logged and printing continues.
                 if (object.Equals(context.Listname.ToUpper(), "PrintEKFusstext".ToUpper()) || object.Equals(context.Listname.ToUpper(), "PrintVKFusstext".ToUpper()))
                 {
                     try
@@ -84,7 +84,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Print
                         ZusatzkostenManager zkManager = BasicFunctions.GetZusatzkostenManager(cntxEngineLoc.Mandant, aktuellerBeleg);
                         Entities.ZusatzkostenCollection zkCollection = zkManager.GetBelegZusatzkosten(cntxEngineLoc.Mandant, aktuellerBeleg);
                         PrintAddin.ZusatzkostenPrintHelper.PrintPrepareBeleg(cntxEngineLoc.Mandant, zkCollection, aktuellerBeleg, zkPrintAddIn, printIndex);
-                    } catch { }
+                    } catch (Exception zkEx) { Sage100.Integration.Logging.TraceLog.LogException(zkEx); }
 
                     return true;
                 }
