@@ -92,7 +92,7 @@ namespace belnetor.Extensions.Data
                 return "Data Source=" + GetDatabaseFullFilePath(engine, onlineMode);
 
             if (engine == DatabaseEngine.SqlServer)
-                return "Server = " + Server + ";Database = " + Database + ";User Id = " + User + ";Password = " + Password;
+                return new SqlConnectionStringBuilder { DataSource = Server ?? "", InitialCatalog = Database ?? "", UserID = User ?? "", Password = Password ?? "" }.ConnectionString;
 
             throw new NotImplementedException();
         }
