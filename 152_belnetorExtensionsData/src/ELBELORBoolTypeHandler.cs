@@ -43,10 +43,12 @@ namespace belnetor.Extensions.Data
                             return unchecked((short)-1);
                         break;
                     default:
-                        // For non-string values value as string is null, so TryParse fails and
-                        // numbers such as 5 still map to 0.
-                        int.TryParse(value as string, out returnValue);
-                        if (returnValue != 0)
+                        // Numeric values are read through their invariant text form; any non-zero
+                        // number maps to -1, anything that does not parse maps to 0.
+                        decimal number;
+                        if (decimal.TryParse(convertable.ToString(System.Globalization.CultureInfo.InvariantCulture),
+                                System.Globalization.NumberStyles.Float,
+                                System.Globalization.CultureInfo.InvariantCulture, out number) && number != 0)
                             return unchecked((short)-1);
                         break;
                 }
