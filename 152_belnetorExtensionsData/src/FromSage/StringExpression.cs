@@ -13,7 +13,7 @@ namespace belnetor.Extensions.Data.FromSage
         {
             int i;
             int f;
-            for (f = line.IndexOf(param); f >= 0; f = line.IndexOf(param, f))
+            for (f = line.IndexOf(param); f >= 0; f = line.IndexOf(param, f + 1))
             {
                 i = f + param.Length;
                 while (line[i] == ' ')
@@ -47,7 +47,7 @@ namespace belnetor.Extensions.Data.FromSage
                 if (firstPosition)
                 {
                     expression = RemoveParameter(expression, parameter);
-                    return SetParameter(expression, parameter, value, firstPosition);
+                    nExpression = parameter + ":=" + value + ";" + expression;
                 }
                 else
                 {
