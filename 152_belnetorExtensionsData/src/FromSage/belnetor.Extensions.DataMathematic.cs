@@ -192,9 +192,11 @@ namespace belnetor.Extensions.Data.FromSage
 
             for (var i = 0; i <= number.Length - 1; i++)
             {
-                // Assumes every character is a digit 0-9; IsNumeric also accepts signs and
-                // separators, whose index would be wrong.
+                // Every character must be a digit 0-9; IsNumeric also accepts signs and
+                // separators, so any other character gives empty text.
                 int dig = (int)number[i] - 48;
+                if (dig < 0 || dig > 9)
+                    return String.Empty;
                 m10 = (int)m10Tab2[m10 + dig] - 48;
             }
             return new String((char)(48 + ((10 - m10) % 10)), 1);
