@@ -60,7 +60,7 @@ namespace belnetor.Extensions.Data
             try
             {
                 // versuch auf die Schnelle umzuwandeln
-                if (typeof(T) == typeof(long) || Value is long)
+                if (!typeof(T).IsEnum && (typeof(T) == typeof(long) || Value is long))
                 {
                     return (T)Convert.ChangeType(Value, typeof(T));
                 }
