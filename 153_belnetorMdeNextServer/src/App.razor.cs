@@ -1,3 +1,4 @@
+using System;
 using System.Reflection;
 using Microsoft.AspNetCore.Components;
 using Microsoft.AspNetCore.Components.Rendering;
@@ -25,11 +26,17 @@ namespace belnetor.MdeNext.Server
                 foundBuilder.CloseComponent();
             };
 
-            // NotFoundComponent throws on initialization, so the title and the alert markup that
-            // follow it are not reached when it renders.
+            // NotFoundComponent throws on initialization, so it renders inside an ErrorBoundary that
+            // shows nothing in its place, and the title and the alert markup that follow it still render.
             RenderFragment notFound = notFoundBuilder =>
             {
-                notFoundBuilder.OpenComponent<NotFoundComponent>(7);
+                notFoundBuilder.OpenComponent<ErrorBoundary>(17);
+                notFoundBuilder.AddAttribute(18, "ChildContent", new RenderFragment(boundaryBuilder =>
+                {
+                    boundaryBuilder.OpenComponent<NotFoundComponent>(7);
+                    boundaryBuilder.CloseComponent();
+                }));
+                notFoundBuilder.AddAttribute(19, "ErrorContent", new RenderFragment<Exception>(error => errorBuilder => { }));
                 notFoundBuilder.CloseComponent();
                 notFoundBuilder.AddMarkupContent(8, "\r\n        ");
                 notFoundBuilder.OpenComponent<PageTitle>(9);

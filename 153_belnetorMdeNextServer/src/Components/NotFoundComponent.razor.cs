@@ -5,8 +5,8 @@ using System.Diagnostics;
 namespace belnetor.MdeNext.Server.Components
 {
     /// <summary>
-    /// This component throws as soon as it is initialized, so rendering the not-found route always
-    /// ends in a KeyNotFoundException.
+    /// This component throws as soon as it is initialized; App renders it inside an ErrorBoundary,
+    /// so the not-found route still shows its title and message.
     /// </summary>
     public class NotFoundComponent : ComponentBase
     {
