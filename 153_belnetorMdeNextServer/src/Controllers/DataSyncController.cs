@@ -67,6 +67,7 @@ public class DataSyncController : ControllerBase
         if (useGzipCompression)
         {
             using var compressedStream = new MemoryStream();
+            using (fs)
             using (var gzipStream = new GZipStream(compressedStream, CompressionMode.Compress))
             {
                 await fs.CopyToAsync(gzipStream);
