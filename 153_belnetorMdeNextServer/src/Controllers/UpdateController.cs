@@ -94,6 +94,7 @@ namespace belnetor.MdeNext.Server.Controllers
 				if (useGzip)
 				{
 					// Create a compressed stream
+					using (fileStream)
 					using (var compressedStream = new MemoryStream())
 					{
 						using (var gzipStream = new System.IO.Compression.GZipStream(compressedStream, System.IO.Compression.CompressionMode.Compress))
@@ -173,7 +174,7 @@ namespace belnetor.MdeNext.Server.Controllers
 
 			foreach (var file in files)
 			{
-				var regex = new Regex(@"\d+(\.\d+){0,3}");
+				var regex = new Regex(@"\d+(\.\d+){1,3}");
 				Match match = regex.Match(file);
 
 				if (match.Success)
