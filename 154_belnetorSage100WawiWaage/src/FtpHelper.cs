@@ -97,8 +97,10 @@ namespace belnetor.Sage100.Wawi.Waage
                 foreach (string line in lines)
                 {
                     // This parses a Unix-style listing line: at most 9 tokens, so a name that
-                    // contains spaces stays whole in token 8. Shorter lines throw.
+                    // contains spaces stays whole in token 8. Shorter lines are skipped.
                     string[] tokens = line.Split(new[] { ' ' }, 9, StringSplitOptions.RemoveEmptyEntries);
+                    if (tokens.Length < 9)
+                        continue;
                     string name = tokens[8];
                     string permissions = tokens[0];
                     string localFilePath = Path.Combine(filePath, name);
