@@ -140,9 +140,13 @@ namespace belnetor.Sage100.Wawi.Waage
                     {
                         var fileInfo = Path.GetFileNameWithoutExtension(file);
                         // A file counts as already imported if any archived file starts with its
-                        // name. This prefix match also hits other files that share the start of
-                        // the name.
-                        var filesInArchive = FileHelper.GetFiles(Path.Combine(path, "Archiv"), _fileExtension, $"{fileInfo}*");
+                        // name and the name is not continued by a further letter or digit.
+                        var filesInArchive = FileHelper.GetFiles(Path.Combine(path, "Archiv"), _fileExtension, $"{fileInfo}*")
+                            .Where(f =>
+                            {
+                                var archivName = Path.GetFileName(f);
+                                return archivName.Length <= fileInfo.Length || !char.IsLetterOrDigit(archivName[fileInfo.Length]);
+                            });
 
                         if (filesInArchive.Any())
                         {
