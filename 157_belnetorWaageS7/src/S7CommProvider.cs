@@ -47,7 +47,15 @@ namespace belnetor.Waage.S7
 
         private void timer_Tick(object state)
         {
-            WaageReply requestResult = WiegenInBewegung();
+            WaageReply requestResult;
+            try
+            {
+                requestResult = WiegenInBewegung();
+            }
+            catch (Exception e)
+            {
+                requestResult = S7ReplyParser.CreateReplyFromException("ZN01SAWP'       '", e);
+            }
             WaageEventArgs args = new WaageEventArgs(requestResult);
             OnNotificationRecieved?.Invoke(this, args);
 
@@ -165,10 +173,11 @@ namespace belnetor.Waage.S7
         public void OpenConnections()
 		{
             // Reuses the sockets only while both still report Connected. Otherwise both are
-            // rebuilt, and the old clients are not closed here.
+            // rebuilt, after the old clients are closed here.
             if (_tcpclnt != null && _tcpclnt.Connected && _tcpclntEmpfang != null && _tcpclntEmpfang.Connected)
                 return;
 
+            CloseConnections();
             _tcpclnt = new TcpClient();
             _tcpclntEmpfang = new TcpClient();
             _tcpclnt.Connect(IPAddress.Parse(_tcpIpConn.IPAddress), _tcpIpConn.Port + 1);
@@ -184,11 +193,11 @@ namespace belnetor.Waage.S7
             try
             {
                 if (_tcpclnt != null)
+                {
                     if (_tcpclnt.Connected && _tcpclnt.GetStream() != null)
-                    {
                         _tcpclnt.GetStream().Close();
-                        _tcpclnt.Close();
-                    }
+                    _tcpclnt.Close();
+                }
             }
             catch (Exception)
             {
@@ -197,11 +206,11 @@ namespace belnetor.Waage.S7
             try
             {
                 if (_tcpclntEmpfang != null)
+                {
                     if (_tcpclntEmpfang.Connected && _tcpclntEmpfang.GetStream() != null)
-                    {
                         _tcpclntEmpfang.GetStream().Close();
-                        _tcpclntEmpfang.Close();
-                    }
+                    _tcpclntEmpfang.Close();
+                }
             }
             catch (Exception)
             {
