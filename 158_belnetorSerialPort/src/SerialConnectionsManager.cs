@@ -69,8 +69,8 @@ namespace belnetor.SerialPort
                 try
                 {
                     // Open runs in the background; the catch here only sees errors from
-                    // scheduling, never from Open itself, so an open failure is not logged here.
-                    Task.Run(() => mgr.Open());
+                    // scheduling, and an open failure is logged when the background task faults.
+                    Task.Run(() => mgr.Open()).ContinueWith(t => _logger.Error(t.Exception), TaskContinuationOptions.OnlyOnFaulted);
                 }
                 catch (Exception exc)
                 {
