@@ -85,7 +85,7 @@ public static class ArtikelData
         // One leading zero is dropped for the barcode match only. For example, "04012345" is
         // matched as "%4012345%" against the EAN columns.
         var search = input.Search;
-        if (!string.IsNullOrWhiteSpace(search) && search.StartsWith("0"))
+        if (!string.IsNullOrWhiteSpace(search) && search.Length > 1 && search.StartsWith("0"))
             search = search.Substring(1);
 
         // MySQL has no OFFSET ... FETCH, so LIMIT/OFFSET is used there. Paging needs a fixed order
@@ -361,11 +361,20 @@ public static class ArtikelData
         var erg = conn.QueryWithUserFields<ArtikelItem>(sql, new { manId, arts }, trans);
         sql = " select av.*, vt.AuspraegungText from ELBELORArtikelVarianten as av with (readuncommitted) " +
                 " inner join ELBELORVariantenAnzeigeTexte as vt with (readuncommitted) on av.Mandant = vt.Mandant and av.AuspraegungID = vt.AuspraegungID" +
-                " where av.Mandant = @manId and av.Artikelnummer in @arts and av.AuspraegungID in @vars";
+                " where av.Mandant = @manId and (" + string.Join(" or ", splits.Select((p, k) => $"(av.Artikelnummer = @art{k} and av.AuspraegungID = @var{k})")) + ")";
         if (conn.DBEngine() == DatabaseEngine.MySQL)
             sql = sql.Replace("with (readuncommitted)", "");
 
-        var varis = conn.QueryWithUserFields<ArtikelVariantenItem>(sql, new { manId, arts, vars }, trans);
+        var pairParams = new DynamicParameters(new { manId });
+        var n = 0;
+        foreach (var s in splits)
+        {
+            pairParams.Add("art" + n, s.ArtikelnummerSplit);
+            pairParams.Add("var" + n, s.AuspraegungIDSplit);
+            n++;
+        }
+
+        var varis = conn.QueryWithUserFields<ArtikelVariantenItem>(sql, pairParams, trans);
         foreach (var item in erg)
         {
             item.Varianten = varis.Where(a => a.Artikelnummer == item.Artikelnummer).ToList();
