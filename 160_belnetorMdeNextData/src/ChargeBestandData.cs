@@ -92,6 +92,7 @@ public static class ChargeBestandData
         {
             sql += " and c.AuspraegungID = b.AuspraegungID";
         }
+        sql += " and b.AuspraegungID = @auspraegungID";
         // Dapper expands the chargen array into an IN list.
         sql += " where c.Mandant = @mandant and c.Artikel = @artikel and c.Charge in @chargen";
         if (DatabaseState.HasRvb)
@@ -100,6 +101,7 @@ public static class ChargeBestandData
             // stock match still pass. A plain equality would turn the left join into an inner
             // join.
             sql += " and isnull(b.AuspraegungID, @auspraegungID)  = @auspraegungID ";
+            sql += " and c.AuspraegungID = @auspraegungID";
         }
         sql += " group by c.Mandant, c.Artikel, b.AuspraegungID, c.Charge, c.Verfallsdatum";
         if (platzId != 0)
