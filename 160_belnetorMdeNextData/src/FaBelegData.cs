@@ -24,7 +24,7 @@ public static class FaBelegData
                             " inner join ELBELORArtikel as a with (readuncommitted) " +
                             " on b.Mandant = a.Mandant and b.Artikelnummer = a.Artikelnummer ";
     const string sqliteHead = "select " +
-                            " b.BelID, b.Artikelnummer, b.AuspraegungID, b.Matchcode, b.PlatzID, b.Fertigungmenge, b.Istmenge, " +
+                            " b.BelID, b.Projekt as Projektnummer, b.Artikelnummer, b.AuspraegungID, b.Matchcode, b.PlatzID, b.Fertigungmenge, b.Istmenge, " +
                             " ifnull(a.Lagermengeneinheit, a.Basismengeneinheit) as Lagermengeneinheit, " +
                             " case when ifnull(a.Lagermengeneinheit, '') != '' then a.DezimalstellenLager else a.DezimalstellenBasis end as DezimalstellenLager, " +
                             " b.IstBeendet, b.IstEingelastet, b.Memo " +
