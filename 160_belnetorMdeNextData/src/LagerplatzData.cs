@@ -154,6 +154,7 @@ namespace belnetor.MdeNext.Data
             if (data.Any(a => a.PlatzID == platzId))
             {
                 data = data.Where(a => a.PlatzID == platzId);
+                result.TotalItems = data.Count();
             }
 
             result.Items = input.PageSize == 0
@@ -185,9 +186,9 @@ namespace belnetor.MdeNext.Data
                 }
                 else
                 {
-                    // The + joins text on SQL Server; SQLite joins text with || instead.
-                    sql += " and ELBELORLagerplaetze.Kurzbezeichnung like '%' + @input + '%'";
-                    data = conn.Query<LagerplaetzeItem>(sql, new { manId, input = input.Search, zaehllisteId }, trans, buffered: true);
+                    // The pattern is built in code, so it works on SQL Server and SQLite alike.
+                    sql += " and ELBELORLagerplaetze.Kurzbezeichnung like @input";
+                    data = conn.Query<LagerplaetzeItem>(sql, new { manId, input = "%" + input.Search + "%", zaehllisteId }, trans, buffered: true);
                 }
             }
             else
