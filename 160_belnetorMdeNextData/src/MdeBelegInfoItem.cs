@@ -45,7 +45,7 @@ public class MdeBelegInfoItem
         get
         {
             // A null Status counts as 0 here.
-            if (Status.GetValueOrDefault() == 0 || IstVerarbeitet != -1)
+            if ((Status.GetValueOrDefault() == 0 || IstVerarbeitet != -1) && !(Status == 1 && IstVerarbeitet == 0))
             {
                 return IstVerarbeitet == 0 ? BelegStatus.NichtVerarbeitet : BelegStatus.Verarbeitet;
             }
