@@ -218,14 +218,14 @@ namespace belnetor.MdeNext.Data
             foreach (var lt in Ladungstraeger)
             {
                 var ltClone = lt.Clone();
-                ltClone.Parent = this;
+                ltClone.Parent = clone;
                 clone.Ladungstraeger.Add(ltClone);
             }
 
             foreach (var refP in Referenzen)
             {
                 var clonedRef = refP.Clone();
-                clonedRef.Parent = this;
+                clonedRef.Parent = clone;
                 clone.Referenzen.Add(clonedRef);
             }
 
