@@ -44,9 +44,9 @@ public class MdeBelegPositionInfoItem
         get
         {
             if (!string.IsNullOrWhiteSpace(Charge))
-                return "Charge";
+                return Charge;
             if (!string.IsNullOrWhiteSpace(Seriennummer))
-                return "Seriennummer";
+                return Seriennummer;
             return null;
         }
     }
