@@ -170,11 +170,10 @@ public class MdeBelegPositionReferenz
                 colli.ReferenzBelPosStID = ReferenzBelPosStID;
                 colli.MdeBelPosPalID = item.MdeBelPosPalID;
 
-                // Parcel IDs on a pallet are kept when already positive and only filled from the
-                // counter when 0 or less; a parcel keeping its ID can collide with a later counter
-                // value.
+                // Parcel IDs on a pallet are kept when already positive and only filled when 0 or
+                // less, with a number above every ID already on the pallet.
                 if (colli.MdeBelPosPalColliID <= 0)
-                    colli.MdeBelPosPalColliID = colliIdx;
+                    colli.MdeBelPosPalColliID = Math.Max(colliIdx, item.Collies.Max(c => c.MdeBelPosPalColliID) + 1);
             }
         }
 
