@@ -78,6 +78,7 @@ namespace belnetor.MdeNext.Data {
     /// </summary>
     public static IEnumerable<MdeBelegartenItem> Get(IDbConnection conn, IDbTransaction trans, short manId, int anzeigegruppe, string userName, string arbeitsplatz) {
       string sql = "select * from abaMdeBelegarten with (readuncommitted) where Aktiv = -1 and AnzeigeGruppe = @anzeigegruppe";
+      if (conn.DBEngine() == DatabaseEngine.MySQL) { sql = sql.Replace("with (readuncommitted)", ""); }
 
       var items = conn.Query<MdeBelegartenItem>(sql, new { anzeigegruppe }, transaction: trans);
       foreach (var item in items) {
