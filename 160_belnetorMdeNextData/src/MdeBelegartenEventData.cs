@@ -123,9 +123,9 @@ namespace belnetor.MdeNext.Data {
       foreach (var evItem in events) {
         try {
           // Reads the parameter names from sys.parameters, so this works only on SQL Server. The
-          // query runs without the transaction.
+          // query runs in the transaction.
           string sqlParam = "select p.name ParameterName FROM sys.parameters p where p.object_id = OBJECT_ID(@spName)";
-          var prmItems = conn.Query<string>(sqlParam, new { spName = evItem.StoredProcedure })
+          var prmItems = conn.Query<string>(sqlParam, new { spName = evItem.StoredProcedure }, transaction: trans)
             .Select(a => a.Substring(1)); // remove '@'
           var p = new DynamicParameters();
           foreach (var prm in prmItems) {
@@ -133,29 +133,30 @@ namespace belnetor.MdeNext.Data {
             // values are converted to the field's declared type.
             if (request.UserDefinedFields != null && request.UserDefinedFields.Contains(prm)) {
               UserDefinedField fld = request.UserDefinedFields[prm.ToLowerInvariant()];
+              object value;
               switch (fld.Type) {
                 case UserDefinedFieldTypEnum.Boolean:
-                  p.Add(fld.Field, ELBELORBoolConverter.ToELBELORBool(fld.Value));
+                  value = ELBELORBoolConverter.ToELBELORBool(fld.Value);
                   break;
                 case UserDefinedFieldTypEnum.Datum:
-                  p.Add(fld.Field, fld.GetValue<DateTime>());
+                  value = fld.GetValue<DateTime>();
                   break;
                 case UserDefinedFieldTypEnum.Integer:
-                  p.Add(fld.Field, fld.GetValue<short>());
+                  value = fld.GetValue<short>();
                   break;
                 case UserDefinedFieldTypEnum.Long:
-                  p.Add(fld.Field, fld.GetValue<int>());
+                  value = fld.GetValue<int>();
                   break;
                 case UserDefinedFieldTypEnum.Decimal:
-                  p.Add(fld.Field, fld.GetValue<decimal>());
+                  value = fld.GetValue<decimal>();
                   break;
                 case UserDefinedFieldTypEnum.Text:
-                  p.Add(fld.Field, fld.GetString());
+                  value = fld.GetString();
                   break;
                 default:
                   throw new NotSupportedException($"Unknown Type for userdefined field {fld.Field}");
               }
-              p.Add(prm, request.UserDefinedFields[prm.ToLowerInvariant()].Value);
+              p.Add(prm, value);
             } else {
               // Property matching is case-sensitive. A parameter with neither a field nor a
               // property is not passed, so the procedure's default applies.
