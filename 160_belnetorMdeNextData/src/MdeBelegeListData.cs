@@ -22,7 +22,7 @@ namespace belnetor.MdeNext.Data
 		/// among the storage places on the list. Feld2 is the place count followed by a label. Only
 		/// count lists not yet posted (IstVerbucht = 0) appear.
 		/// </summary>
-		private const string defaultIVBelegeSqlite = @"SELECT Mandant, ZaehllisteID AS ReferenzBelID, Zaehlliste AS Feld1 ,(select lo.USER_Standort FROM ELBELORLagerorte lo inner join ELBELORLagerplaetze l on l.Mandant = lo.Mandant and l.Lagerkennung = lo.Lagerkennung inner join abaMdeIVLagerplaetze ml on ml.Mandant = l.Mandant and ml.PlatzID = l.PlatzID  where ml.Mandant = b.Mandant and ml.ZaehllisteID = b.ZaehllisteID order by lo.USER_Standort desc limit 1) as Standort, cast(IFNULL((SELECT COUNT(*) AS Expr1 FROM  abaMdeIVLagerplaetze AS ml WHERE (Mandant = b.Mandant) AND (ZaehllisteID = b.ZaehllisteID)), 0) as text) + ' Lagerplätze' AS Feld2, NULL AS Feld3, strftime('%d.%m.%Y', b.Zaehldatum) AS Feld4, 0 AS ReferenzVorID FROM KHKIVBelege AS b WHERE (IstVerbucht = 0)";
+		private const string defaultIVBelegeSqlite = @"SELECT Mandant, ZaehllisteID AS ReferenzBelID, Zaehlliste AS Feld1 ,(select lo.USER_Standort FROM ELBELORLagerorte lo inner join ELBELORLagerplaetze l on l.Mandant = lo.Mandant and l.Lagerkennung = lo.Lagerkennung inner join abaMdeIVLagerplaetze ml on ml.Mandant = l.Mandant and ml.PlatzID = l.PlatzID  where ml.Mandant = b.Mandant and ml.ZaehllisteID = b.ZaehllisteID order by lo.USER_Standort desc limit 1) as Standort, cast(IFNULL((SELECT COUNT(*) AS Expr1 FROM  abaMdeIVLagerplaetze AS ml WHERE (Mandant = b.Mandant) AND (ZaehllisteID = b.ZaehllisteID)), 0) as text) || ' Lagerplätze' AS Feld2, NULL AS Feld3, strftime('%d.%m.%Y', b.Zaehldatum) AS Feld4, 0 AS ReferenzVorID FROM KHKIVBelege AS b WHERE (IstVerbucht = 0)";
 
 		public static IEnumerable<MdeBelegListItem> GetIVBelegeHeaders(IDbConnection conn, IDbTransaction trans, short manId, string mdeBelegkennzeichen, string standort)
 		{
@@ -78,6 +78,8 @@ namespace belnetor.MdeNext.Data
 			// The LIKE test is only a substring prefilter. The exact per-user check happens after
 			// loading.
 			var query = $@"select * from {view} where Mandant = @manId  and (InBearbeitung IS NULL OR replace(InBearbeitung, '\', '') like '%' + @user + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen{standortFilter} order by {GetSortierung(conn, trans, manId, mdeBelegkennzeichen)}";
+			if (conn.DBEngine() == DatabaseEngine.SQLite)
+				query = query.Replace("'%' + @user + '%'", "'%' || @user || '%'");
 			var result = conn.Query<MdeBelegListItem>(query, new { manId, user, mdeBelegkennzeichen, standort }, trans);
 
 			// Keeps unlocked rows and rows whose comma-separated lock list contains the user as a
@@ -108,7 +110,7 @@ namespace belnetor.MdeNext.Data
 		/// </summary>
 		public static IEnumerable<MdeBelegListItem> GetErfassteBelegeHeaders(IDbConnection conn, IDbTransaction trans, short manId, string user)
 		{
-			var view = conn.ExecuteScalar<string>("select IstBelegView from abaMdeUser where UserName = @user", new { user });
+			var view = conn.ExecuteScalar<string>("select IstBelegView from abaMdeUser where UserName = @user", new { user }, trans);
 			if (string.IsNullOrWhiteSpace(view))
 				return Enumerable.Empty<MdeBelegListItem>();
 
