@@ -79,11 +79,11 @@ public class MdeRueckmeldungBatchItem
             var rm = Rueckmeldungen.FirstOrDefault(a => a.ReferenzBelID == item.BelId);
 
             long id = 0;
-            // Only orders already present in the list survive; new orders without an entry are
-            // dropped, and all survivors are copies of the template.
-            if (rm != null && TemplateRueckmeldung != null)
+            // Every order gets a copy of the template; an existing entry only contributes its
+            // database ID.
+            if (TemplateRueckmeldung != null)
             {
-                id = rm.MdeRueckMeldungID;
+                id = rm?.MdeRueckMeldungID ?? 0;
                 rm = TemplateRueckmeldung.Clone();
                 rm.MdeRueckMeldungID = 0;
 
