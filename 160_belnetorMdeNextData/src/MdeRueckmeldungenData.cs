@@ -51,14 +51,21 @@ namespace belnetor.MdeNext.Data
                 batchItem.BatchId = Guid.NewGuid().ToString();
             }
 
+            var lastId = 0L;
             foreach (var rm in batchItem.Rueckmeldungen)
             {
                 rm.BatchId = batchItem.BatchId;
-                // New rows get an ID from the current time. Several rows stamped within the same
-                // tick could get the same ID.
+                // New rows get an ID from the current time. A row stamped within the same tick as
+                // the previous one gets the previous ID plus one.
                 if (rm.MdeRueckMeldungID == 0)
                 {
-                    rm.MdeRueckMeldungID = DateTime.Now.ToLongStamp();
+                    var newId = DateTime.Now.ToLongStamp();
+                    if (newId <= lastId)
+                    {
+                        newId = lastId + 1;
+                    }
+                    rm.MdeRueckMeldungID = newId;
+                    lastId = newId;
                 }
             }
 
