@@ -37,6 +37,6 @@ public static class MitarbeiterData
 
     sql += " order by Nummer";
 
-    return conn.QueryFirstOrDefault<MitarbeiterItem>(sql, new { Mandant = manId, nummer, kartennummern }, transaction: trans);
+    return conn.QueryFirstOrDefault<MitarbeiterItem>(sql, new { Mandant = manId, nummer, kartennummern = kartennummern?.Select(k => k?.ToLowerInvariant()).ToList() }, transaction: trans);
   }
 }
