@@ -66,8 +66,8 @@ public static class PaletteData
     // Result sets must be read in exactly the order the procedure or SQLite script emits them;
     // reordering either side mis-maps rows.
     var ufP = UserDefinedFieldsProvider.Get(conn, trans, new PalettenItem().UserDefinedFieldsClassName);
-    // Positions are read with the pallet's user-defined field definitions, not with separate ones.
-    var ufPos = UserDefinedFieldsProvider.Get(conn, trans, new PalettenItem().UserDefinedFieldsClassName);
+    // Positions are read with their own user-defined field definitions.
+    var ufPos = UserDefinedFieldsProvider.Get(conn, trans, new PalettenPosItem().UserDefinedFieldsClassName);
     var ufL = UserDefinedFieldsProvider.Get(conn, trans, new LagerplaetzeItem().UserDefinedFieldsClassName);
 
     string proc = "abaProcMdeGetPalette";
