@@ -66,18 +66,18 @@ group by pV.Versandeinheit, pV.Belegjahr, pV.FreigabeStatus, Paletten.Artikelnum
         public static IEnumerable<PalettenItem> GetPalettenBestandFlat(IDbConnection conn, IDbTransaction? trans, short manId,
                         string artikelnummer, int auspraegungId, int platzId)
         {
-            var sql = @" select * from abaPaletten p 
-inner join abavwMdePalettenBestand tp 
-	on p.Mandant = tp.Mandant
+            var sql = @" select p.* from abaPaletten p 
+where exists (select 1 from abavwMdePalettenBestand tp 
+	where p.Mandant = tp.Mandant
 	and p.Versandeinheit = tp.Versandeinheit
 	and p.Belegjahr = tp.BelegJahr
-where tp.Mandant = @manId and tp.LagerplatzID = @platzId and tp.Artikelnummer = @artikelnummer and tp.AuspraegungID = @auspraegungId and tp.Mengebasis > 0;
-select * from abaPalettenLadungstraeger p 
-inner join abavwMdePalettenBestand tp 
-	on p.Mandant = tp.Mandant
+	and tp.Mandant = @manId and tp.LagerplatzID = @platzId and tp.Artikelnummer = @artikelnummer and tp.AuspraegungID = @auspraegungId and tp.Mengebasis > 0);
+select p.* from abaPalettenLadungstraeger p 
+where exists (select 1 from abavwMdePalettenBestand tp 
+	where p.Mandant = tp.Mandant
 	and p.Versandeinheit = tp.Versandeinheit
 	and p.Belegjahr = tp.BelegJahr
-where tp.Mandant = @manId and tp.LagerplatzID = @platzId and tp.Artikelnummer = @artikelnummer and tp.AuspraegungID = @auspraegungId and tp.Mengebasis > 0;
+	and tp.Mandant = @manId and tp.LagerplatzID = @platzId and tp.Artikelnummer = @artikelnummer and tp.AuspraegungID = @auspraegungId and tp.Mengebasis > 0);
 select * from abaPalettenPos p 
 inner join abavwMdePalettenBestand tp 
 	on p.Mandant = tp.Mandant
