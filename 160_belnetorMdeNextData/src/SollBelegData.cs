@@ -28,7 +28,7 @@ namespace belnetor.MdeNext.Data
 		public static MdeBeleg Get(IDbConnection conn, IDbTransaction trans, short manId, int sessionId, string machineId, long mdeBelId)
 		{
 			var query = "select * from abaMdeBelege where Mandant = @Mandant and SessionId = @SessionID and MachineID = @MachineId and MdeBelID = @MdeBelId";
-			var result = conn.QueryWithUserFieldsFirstOrDefault<MdeBeleg>(query, new { manId, sessionId, machineId, mdeBelId }, trans);
+			var result = conn.QueryWithUserFieldsFirstOrDefault<MdeBeleg>(query, new { Mandant = manId, sessionId, machineId, mdeBelId }, trans);
 			if (result == null)
 				return null;
 
@@ -51,17 +51,17 @@ namespace belnetor.MdeNext.Data
 			{
 				var query = "select Mandant, SessionId, MachineID, MdeBelID, SperrStatus, InBearbeitung from abaMdeBelege " +
 					" where Mandant = @manId and SessionId = @sessionId and MachineId = @machineId and MdeBelId = @mdeBelId";
-				var mdeBeleg = conn.QueryFirstOrDefault<MdeBeleg>(query, new { manId, sessionId, machineId, mdeBelId }) ?? throw new KeyNotFoundException("Sollbeleg nicht gefunden.");
-				// Any existing lock text that does not contain the user's name, ignoring case,
+				var mdeBeleg = conn.QueryFirstOrDefault<MdeBeleg>(query, new { manId, sessionId, machineId, mdeBelId }, trans) ?? throw new KeyNotFoundException("Sollbeleg nicht gefunden.");
+				// Any existing lock text that does not list the user's name, ignoring case,
 				// counts as someone else's lock.
-				if (!string.IsNullOrWhiteSpace(mdeBeleg.InBearbeitung) && !mdeBeleg.InBearbeitung.ToLower().Contains(user.ToLower()))
+				if (!string.IsNullOrWhiteSpace(mdeBeleg.InBearbeitung) && !mdeBeleg.InBearbeitung.Split(',').Select(x => x.Trim().ToLower()).Contains(user.ToLower()))
 					throw new ReadOnlyException($"Sollbeleg durch Benutzer {mdeBeleg.InBearbeitung} gesperrt.");
 				// The lock entry is replaced by this user alone, which drops any other names in
 				// the list.
 				mdeBeleg.InBearbeitung = user;
 				mdeBeleg.SperrStatus = 1;
 				query = "update abaMdeBelege Set InBearbeitung = @InBearbeitung, SperrStatus = @SperrStatus where Mandant = @Mandant and SessionId = @SessionId and MachineId = @MachineId and MdeBelId = @MdeBelId";
-				conn.Execute(query, mdeBeleg);
+				conn.Execute(query, mdeBeleg, trans);
 			}
 		}
 		/// <summary>
@@ -71,7 +71,7 @@ namespace belnetor.MdeNext.Data
 		{
 			var query = "select Mandant, SessionId, MachineID, MdeBelID, SperrStatus, InBearbeitung from abaMdeBelege " +
 				" where Mandant = @manId and SessionId = @sessionId and MachineId = @machineId and MdeBelId = @mdeBelId";
-			var mdeBeleg = conn.QueryFirstOrDefault<MdeBeleg>(query, new { manId, sessionId, machineId, mdeBelId });
+			var mdeBeleg = conn.QueryFirstOrDefault<MdeBeleg>(query, new { manId, sessionId, machineId, mdeBelId }, trans);
 			var result = false;
 
 			if (mdeBeleg != null)
@@ -87,13 +87,13 @@ namespace belnetor.MdeNext.Data
 			{
 				var query = "select Mandant, SessionId, MachineID, MdeBelID, MdeBelPosID, SperrStatus, InBearbeitung from abaMdeBelegePositionen " +
 					" where Mandant = @manId and SessionId = @sessionId and MachineId = @machineId and MdeBelId = @mdeBelId and MdeBelPosID = @mdeBelPosID";
-				var mdeBelegPosition = conn.QueryFirstOrDefault<MdeBelegPosition>(query, new { manId, sessionId, machineId, mdeBelId, mdeBelPosId }) ?? throw new KeyNotFoundException("Position nicht gefunden.");
+				var mdeBelegPosition = conn.QueryFirstOrDefault<MdeBelegPosition>(query, new { manId, sessionId, machineId, mdeBelId, mdeBelPosId }, trans) ?? throw new KeyNotFoundException("Position nicht gefunden.");
 				if (!string.IsNullOrWhiteSpace(mdeBelegPosition.InBearbeitung) && !mdeBelegPosition.InBearbeitung.ToLower().Contains(user.ToLower()))
 					throw new ReadOnlyException($"Position durch Benutzer {mdeBelegPosition.InBearbeitung} gesperrt.");
 				mdeBelegPosition.InBearbeitung = user;
 				mdeBelegPosition.SperrStatus = 1;
 				query = "update abaMdeBelegePositionen Set InBearbeitung = @InBearbeitung, SperrStatus = @SperrStatus where Mandant = @Mandant and SessionId = @SessionId and MachineId = @MachineId and MdeBelId = @MdeBelId and MdeBelPosID = @mdeBelPosId";
-				conn.Execute(query, mdeBelegPosition);
+				conn.Execute(query, mdeBelegPosition, trans);
 			}
 		}
 		/// <summary>
@@ -205,7 +205,7 @@ namespace belnetor.MdeNext.Data
 			if (string.IsNullOrWhiteSpace(mdeBelegart.SollbelegView))
 				throw new ArgumentException($"MdeBelegart: '{mdeBelegkennzeichen}'. Kein Sollbelege Datenherkunft definiert.");
 			
-			var query = $@"select * from {mdeBelegart.SollbelegView} where Mandant = @manId  and (InBearbeitung IS NULL OR replace(InBearbeitung, '\', '') like '%' + @user + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen";
+			var query = $@"select * from {mdeBelegart.SollbelegView} where Mandant = @manId  and (InBearbeitung IS NULL OR replace(InBearbeitung, '\', '') like '%' + replace(@user, '\', '') + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen";
 			var result = conn.Query<MdeBelegListItem>(query, new { manId, user, mdeBelegkennzeichen }, trans);
 
 			return result.Where(a => string.IsNullOrEmpty(a.InBearbeitung) ||
