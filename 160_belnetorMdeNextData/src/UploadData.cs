@@ -12,7 +12,7 @@ namespace belnetor.MdeNext.Data
     {
         /// <summary>
         /// Runs on the caller's transaction if one is given, otherwise opens its own and commits or
-        /// rolls it back. The connection is closed at the end in both cases.
+        /// rolls it back. The connection is closed at the end only when this method opened its own transaction.
         /// </summary>
         public static void Save(IDbConnection conn, IDbTransaction? trans, short manId, UploadDataset upload)
         {
@@ -20,6 +20,7 @@ namespace belnetor.MdeNext.Data
             List<CommandDefinition> mdeBelegeUpdate = new List<CommandDefinition>();
 
             bool closeTrans = false;
+            bool ownTrans = false;
 
             try
             {
@@ -31,6 +32,7 @@ namespace belnetor.MdeNext.Data
                 {
                     trans = conn.BeginTransaction();
                     closeTrans = true;
+                    ownTrans = true;
                 }
 
                 //Changed belege such dass verarbeitet ist 
@@ -109,7 +111,8 @@ namespace belnetor.MdeNext.Data
                     }
                 }
 
-                conn.Close();
+                if (ownTrans)
+                    conn.Close();
             }
         }
     }
