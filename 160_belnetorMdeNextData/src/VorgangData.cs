@@ -314,7 +314,7 @@ public class VorgangData
 
 			// Open quantity is ordered minus delivered plus returned; lines without a positive
 			// rest are skipped.
-			foreach (var refPos in item.Where(a => !a.GGErfuellt && a.GGBestellt - a.GGGeliefert + a.GGRetour > 0))
+			foreach (var refPos in item.Where(a => !a.GGErfuellt && (a.GGBestellt ?? 0) - (a.GGGeliefert ?? 0) + (a.GGRetour ?? 0) > 0))
 			{
 				var rpos = GenerateReferenzBelegPosition(beleg, refPos, pos);
 				if (rpos.MengeBasis != 0)
