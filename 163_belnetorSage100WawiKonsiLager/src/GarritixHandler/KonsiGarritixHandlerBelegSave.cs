@@ -299,7 +299,7 @@ namespace belnetor.Sage100.Wawi.KonsiLager.GarritixHandler
                 else
                 {
                     if (stueck.MengeBasis != 0 && stueck.HatLagerfuehrung)
-                        PrepareLagerbuchungen(position, stueck, null, belPosIdReferenz);
+                        PrepareLagerbuchungen(position, stueck, null, belPosIdReferenz, belPosStIdReferenz);
                 }
             }
             else
