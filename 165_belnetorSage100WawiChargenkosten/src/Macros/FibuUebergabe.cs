@@ -36,6 +36,12 @@ namespace belnetor.Sage100.Wawi.Chargenkosten.RealTimeData.Macros
                 var istEndterminBis = ConversionHelper.ToDateTime(parameters.TryGetItem("IstEndterminBis")?.Value);
 
                 ProcessBuchungen(buchungsperiode, belIdVon, belIdBis, istEndterminVon, istEndterminBis, errors);
+                if (errors.Any())
+                {
+                    cancel = true;
+                    cancelMessage = string.Join(Environment.NewLine, errors);
+                    return parameters;
+                }
                 cancel = false;
                 cancelMessage = string.Empty;
 
