@@ -88,8 +88,8 @@ namespace belnetor.Data
 
         /// <summary>
         /// Plain quantity is added only when the source has no batches or serials. Otherwise
-        /// AddCharge supplies it, and serials that are added do not change MengeBasis. Returns the
-        /// argument, not this.
+        /// AddCharge and AddSerienNr supply it, each added serial raising MengeBasis by one. Returns
+        /// the argument, not this.
         /// </summary>
         public MengePosition Merge(MengePosition menge)
         {
@@ -110,7 +110,7 @@ namespace belnetor.Data
                 }
                 else
                 {
-                    SerienNrn.Add(c.SerienNr.ToLower(), new SerienNrPosition() { SerienNr = c.SerienNr });
+                    AddSerienNr(c.SerienNr);
                 }
             }
             return menge;
@@ -135,8 +135,8 @@ namespace belnetor.Data
                 if (c.Menge >= pullM)
                 {
                     c.Menge -= pullM;
-                    // AddCharge also raises res.MengeBasis, so the result holds more than menge
-                    // after the batch loop.
+                    // AddCharge also raises res.MengeBasis, which is set back to menge after the
+                    // batch loop.
                     res.AddCharge(c.Charge, pullM);
                     break;
                 }
@@ -145,6 +145,7 @@ namespace belnetor.Data
                 c.Menge = 0;
             }
 
+            res.MengeBasis = menge;
             pullM = menge;
             foreach (var sn in SerienNrn.Values.ToList())
             {
