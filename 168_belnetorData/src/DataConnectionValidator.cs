@@ -14,9 +14,9 @@ namespace belnetor.Data
             RuleFor(x => x.Database, new NotNull<DataConnection>(x => x.Database), "Should not be empty");
             RuleFor(x => x.User, new NotNull<DataConnection>(x => x.User), "Should not be empty");
 
-            // Fails only when both OLDatabase and OLUser are blank, so setting just one of them
-            // passes this rule.
-            RuleFor(x => x.OLUser, new IsExpressionValid<DataConnection>(x => !(string.IsNullOrWhiteSpace(x.OLDatabase) && string.IsNullOrEmpty(x.OLUser))), "OLUser should not be empty if OLDatabase defined");
+            // Fails only when OLDatabase is set and OLUser is blank; a connection without
+            // OLDatabase passes this rule.
+            RuleFor(x => x.OLUser, new IsExpressionValid<DataConnection>(x => string.IsNullOrWhiteSpace(x.OLDatabase) || !string.IsNullOrEmpty(x.OLUser)), "OLUser should not be empty if OLDatabase defined");
 
             // ManId is a short, so this requires a value between 1 and 32767.
             RuleFor(x => x.OLUser, new IsExpressionValid<DataConnection>(x => x.ManId > 0), "Mandant should be positive short");
