@@ -12,10 +12,10 @@ namespace belnetor.Data
         /// <returns>date or min value if timestamp is invalid</returns>
         public static DateTime ToDateTime(this long date)
         {
-            string str = date.ToString();
+            string str = date.ToString("D15");
 
-            // Stamps from years 2000 to 2009 drop below 15 digits and come back as MinValue, as
-            // does any other length.
+            // Stamps from years 2000 to 2009 lose leading zeros in the long, so the string is padded
+            // back to 15 digits; any other length comes back as MinValue.
             if (str.Length != 15) return DateTime.MinValue;
 
             // A two-digit year is mapped to a century by the invariant calendar's two-digit-year
