@@ -120,7 +120,7 @@ namespace belnetor.Data
 
                 if (num.Length > 0)
                 {
-                    // Digit runs above int.MaxValue overflow, and the catch below handles that.
+                    // Digit runs above int.MaxValue overflow, and the exception reaches the caller.
                     int l = Convert.ToInt32(num, CultureInfo.InvariantCulture);
 
                     string s;
@@ -148,8 +148,8 @@ namespace belnetor.Data
             }
             catch //Overflow
             {
-                // On any failure, this literal text is returned, not a localized message.
-                return "Resources.Overflow";
+                // On any failure, the exception is passed on to the caller.
+                throw;
             }
         }
 
