@@ -20,12 +20,11 @@ namespace belnetor.Data
             {
                 int spos = si + param.Length;
 
-                // A name at the very end of the line, or followed only by spaces, runs past the
-                // string and throws.
-                while (line[spos] == ' ')
+                // A name at the very end of the line, or followed only by spaces, is skipped.
+                while (spos < line.Length && line[spos] == ' ')
                     spos = spos + 1;
 
-                if (line[spos] == ':' && line[spos + 1] == '=')
+                if (spos + 1 < line.Length && line[spos] == ':' && line[spos + 1] == '=')
                 {
                     spos = spos + 2;
                     int epos = line.IndexOf(';', spos);
@@ -41,14 +40,14 @@ namespace belnetor.Data
         }
 
         /// <summary>
-        /// The presence check is a plain substring search, so a name inside another name or value
-        /// counts as present.
+        /// The presence check looks for a segment starting exactly with "name:=", the same form
+        /// that RemoveParameter removes.
         /// </summary>
         public static string SetParameter(string expression, string parameter, string value, bool firstPosition = false)
         {
             string result;
 
-            if (expression.IndexOf(parameter) < 0)
+            if (!expression.Split(';').Any(s => s.StartsWith(parameter + ":=")))
             {
                 if (firstPosition)
                     result = $"{parameter}:={value};{expression}";
@@ -66,13 +65,11 @@ namespace belnetor.Data
                 }
                 else
                 {
-                    // Replaces the exact "name:=value" text. For example, "a:=1;b:=2" with b set
-                    // to 3 gives "a:=1;b:=3". Spaces before := mean no match, and nothing changes.
-                    var pv = GetParameter(expression, parameter, "");
-                    result = expression.Replace(
-                        string.Format("{0}:={1}", parameter, pv),
-                        string.Format("{0}:={1}", parameter, value)
-                        );
+                    // Replaces each segment starting with "name:=". For example, "a:=1;b:=2" with
+                    // b set to 3 gives "a:=1;b:=3".
+                    result = string.Join(";", expression.Split(';').Select(s => s.StartsWith(parameter + ":=")
+                        ? string.Format("{0}:={1}", parameter, value)
+                        : s));
                 }
             }
 
