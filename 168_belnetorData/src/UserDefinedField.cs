@@ -57,6 +57,8 @@ namespace belnetor.Data
                                     _value = true;
                                 if (val.ValueKind == JsonValueKind.False)
                                     _value = false;
+                                if (val.ValueKind == JsonValueKind.Null)
+                                    _value = null;
                                 if (val.ValueKind == JsonValueKind.Number)
                                     _value = val.GetInt16() == -1;
                                 break;
@@ -66,13 +68,16 @@ namespace belnetor.Data
                                 // date, so text that does not parse is kept as a string.
                                 if (val.ValueKind == JsonValueKind.String)
                                     _value = val.GetString();
+                                else if (val.ValueKind == JsonValueKind.Null)
+                                    _value = null;
                                 try
                                 {
                                     _value = val.GetDateTime();
                                 }
                                 catch (Exception)
                                 {
-
+                                    if (val.ValueKind != JsonValueKind.String && val.ValueKind != JsonValueKind.Null)
+                                        throw;
                                 }
 
                                 break;
@@ -82,6 +87,8 @@ namespace belnetor.Data
                                     _value = val.GetString();
                                 if (val.ValueKind == JsonValueKind.Number)
                                     _value = val.GetInt16();
+                                if (val.ValueKind == JsonValueKind.Null)
+                                    _value = null;
                                 break;
 
                             case UserDefinedFieldTypEnum.LongInteger:
@@ -89,6 +96,8 @@ namespace belnetor.Data
                                     _value = val.GetString();
                                 if (val.ValueKind == JsonValueKind.Number)
                                     _value = val.GetInt32();
+                                if (val.ValueKind == JsonValueKind.Null)
+                                    _value = null;
                                 break;
 
                             case UserDefinedFieldTypEnum.Money:
