@@ -47,10 +47,10 @@ namespace belnetor.Mde.Next.UWP.Services
 
             using (var inputMemoryStream = new MemoryStream(imageData))
             using (var randomAccessInputMemoryStream = inputMemoryStream.AsRandomAccessStream())
+            using (var inMemoryRandomAccessStream = new InMemoryRandomAccessStream())
             {
                 BitmapDecoder bitmapDecoder = await BitmapDecoder.CreateAsync(randomAccessInputMemoryStream);
 
-                var inMemoryRandomAccessStream = new InMemoryRandomAccessStream();
                 BitmapEncoder bitmapEncoder = await BitmapEncoder.CreateForTranscodingAsync(inMemoryRandomAccessStream, bitmapDecoder);
 
                 bitmapEncoder.BitmapTransform.InterpolationMode = BitmapInterpolationMode.Linear;
