@@ -168,8 +168,8 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                     && ToleranzAbsolutMax == other.ToleranzAbsolutMax;
                 }
 
-            // Timestamp is a byte array, so object.Equals compares references, not contents.
-            if (!ignoreTimestamp) equals = equals && object.Equals(Timestamp, other.Timestamp);
+            // Timestamp is a byte array, so its contents are compared byte by byte.
+            if (!ignoreTimestamp) equals = equals && (Timestamp == null ? other.Timestamp == null : other.Timestamp != null && Timestamp.SequenceEqual(other.Timestamp));
 
             // Userdefinierte Felder
             if (equals && SupportsUserFields)
@@ -239,8 +239,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                 hashCode = (hashCode * 397) ^ (ToleranzAbsolutMin != null ? ToleranzAbsolutMin.GetHashCode() : 0);
 
                 hashCode = (hashCode * 397) ^ (ToleranzAbsolutMax != null ? ToleranzAbsolutMax.GetHashCode() : 0);
-                hashCode = (hashCode * 397) ^ (Timestamp != null ? Timestamp.GetHashCode() : 0);
-                hashCode = (hashCode * 397) ^ (AnalysenMerkmal != null ? AnalysenMerkmal.GetHashCode() : 0);
+                hashCode = (hashCode * 397) ^ (Timestamp != null ? Timestamp.Aggregate(0, (h, b) => unchecked((h * 397) ^ b)) : 0);
             }
             return hashCode;
         }
