@@ -129,10 +129,10 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
             if (!equals)
                 return false;
 
-            // Timestamp is a byte array, so object.Equals compares references. It is equal only if
-            // both are null or both are the same array. If the timestamp is ignored, the result of
-            // the text stage stands.
-            if (!ignoreTimestamp) equals = object.Equals(Timestamp, other.Timestamp);
+            // Timestamp is a byte array, so its contents are compared element by element. It is
+            // equal if both are null or both hold the same bytes. If the timestamp is ignored, the
+            // result of the text stage stands.
+            if (!ignoreTimestamp) equals = System.Collections.StructuralComparisons.StructuralEqualityComparer.Equals(Timestamp, other.Timestamp);
 
             // Userdefinierte Felder
             if (equals && SupportsUserFields)
@@ -197,7 +197,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                 hashCode = (hashCode * 397) ^ MitProbenPalette.GetHashCode();
                 hashCode = (hashCode * 397) ^ MitProbenQuelle.GetHashCode();
                 hashCode = (hashCode * 397) ^ IstBewertungRelativ.GetHashCode();
-                hashCode = (hashCode * 397) ^ (Timestamp != null ? Timestamp.GetHashCode() : 0);
+                hashCode = (hashCode * 397) ^ (Timestamp != null ? System.Collections.StructuralComparisons.StructuralEqualityComparer.GetHashCode(Timestamp) : 0);
             }
             return hashCode;
         }
