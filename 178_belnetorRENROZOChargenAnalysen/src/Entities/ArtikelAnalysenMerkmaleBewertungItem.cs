@@ -1,4 +1,5 @@
 using System;
+using System.Collections;
 using belnetor.Shared.Data;
 
 namespace belnetor.RENROZO.ChargenAnalysen.Entities
@@ -100,9 +101,9 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                 return false;
 
 
-            // Timestamp is compared by array reference. With ignoreTimestamp, the result of the
+            // Timestamp is compared by array content. With ignoreTimestamp, the result of the
             // earlier stages stands.
-            if (!ignoreTimestamp) equals = object.Equals(Timestamp, other.Timestamp);
+            if (!ignoreTimestamp) equals = StructuralComparisons.StructuralEqualityComparer.Equals(Timestamp, other.Timestamp);
             return equals;
         }
 
@@ -147,7 +148,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                 hashCode = (hashCode * 397) ^ (WertText != null ? WertText.GetHashCode() : 0);
                 hashCode = (hashCode * 397) ^ WertDate.GetHashCode();
                 hashCode = (hashCode * 397) ^ Bewertung.GetHashCode();
-                hashCode = (hashCode * 397) ^ (Timestamp != null ? Timestamp.GetHashCode() : 0);
+                hashCode = (hashCode * 397) ^ (Timestamp != null ? StructuralComparisons.StructuralEqualityComparer.GetHashCode(Timestamp) : 0);
             }
             return hashCode;
         }
