@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 
 namespace belnetor.RENROZO.ChargenAnalysen.Entities
 {
@@ -61,7 +62,8 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
             if (!result) return false;
 
             //not key
-            if (!ignoreTimestamp) result = Equals(Timestamp, other.Timestamp);
+            if (!ignoreTimestamp) result = ReferenceEquals(Timestamp, other.Timestamp) ||
+                (Timestamp != null && other.Timestamp != null && Timestamp.SequenceEqual(other.Timestamp));
             if (!result) return false;
 
             return result;
@@ -88,7 +90,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
             result = (result * 397) ^ AuspraegungID;
             result = (result * 397) ^ MerkmalID;
             result = (result * 397) ^ (WiederholungsTyp != null ? WiederholungsTyp.GetHashCode() : 0);
-            result = (result * 397) ^ (Timestamp != null ? Timestamp.GetHashCode() : 0);
+            result = (result * 397) ^ (Timestamp != null ? Timestamp.Aggregate(0, (h, b) => (h * 397) ^ b) : 0);
             return result;
         }
         #endregion
