@@ -40,7 +40,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Helper
                 // constructor gave it.
                 PropertyInfo piBaseToCheck = typeof(T).GetProperty(piBase.Name, piBase.PropertyType);
                 if (piBaseToCheck != null && piBaseToCheck.GetSetMethod() != null && piBase.GetIndexParameters().Length == 0 && piBaseToCheck.GetIndexParameters().Length == 0)
-                    piBaseToCheck.SetValue(derived, piBaseToCheck.GetValue(Base, null), null);
+                    piBaseToCheck.SetValue(derived, piBase.GetValue(Base, null), null);
             }
         }
         
