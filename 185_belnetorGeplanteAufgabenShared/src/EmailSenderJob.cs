@@ -41,8 +41,11 @@ namespace belnetor.GeplanteAufgaben.Shared
 
             progress.Report(new TaskExecutionProgressReport(_task, "Initialisiere Prozess E-Mail Versand...",
                 mailItems.Count(), 0));
+            using (smtp)
+            {
             foreach (var item in mailItems)
 			{
+				if (token.IsCancellationRequested) break;
 				try
 				{					
                 progress.Report(new TaskExecutionProgressReport(_task, "Initialisiere Prozess MDE-Belege verarbeiten...",
@@ -68,6 +71,7 @@ namespace belnetor.GeplanteAufgaben.Shared
 					MailVersandData.Update(mandant, item);
 				}
 			}
+            }
 		}
 	}
 }
