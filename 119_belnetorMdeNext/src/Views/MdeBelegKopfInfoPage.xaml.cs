@@ -174,7 +174,11 @@ namespace belnetor.Mde.Next.Views
         protected override bool OnBackButtonPressed()
         {
             // Returning true suppresses the default back handling. The page pops itself and
-            // reports null, meaning no memo was confirmed.
+            // reports null, meaning no memo was confirmed. A second back press, or one while a
+            // submit is popping the page, is ignored.
+            if (_closing)
+                return true;
+            _closing = true;
             base.OnBackButtonPressed();
             Navigation.PopAsync();
             _taskCompletionSource.SetResult(null);
