@@ -116,10 +116,11 @@ namespace belnetor.Mde.Next.Views
             {
                 // Passing false to CancelBeleg; its result decides whether the page is left.
                 abortPage = await vm.MdeBuilder.CancelBeleg(false);
-                vm.ChangeBarBackgroundColor(null);
 
                 if (abortPage)
                 {
+                    // The bar colour is reset only when the document is cancelled and the page closes.
+                    vm.ChangeBarBackgroundColor(null);
                     await this.Navigation.PopAsync();
 
                     // Completes the waiting caller with a user-cancel result; this runs after the
