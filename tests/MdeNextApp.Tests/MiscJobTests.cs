@@ -107,6 +107,19 @@ namespace MdeNextApp.Tests
             var row = db.QuerySingle("select b.Status, b.MdeFehler, p.MdeFehler as PosFehler from abaMdeBelege b join abaMdeBelegePositionen p on p.MachineID = b.MachineID and p.MdeBelID = b.MdeBelID where b.MachineID = 'MSC-DEV' and b.MdeBelID = 918001");
             Assert.Equal((0L, null, null), ((long)row.Status, (string)row.MdeFehler, (string)row.PosFehler));
         }
+        // A second quick back press on "my documents" closes only the list: the page below stays.
+        [Fact]
+        public async Task ASecondQuickBackOnMyDocumentsClosesOnlyTheList()
+        {
+            var below = await app.WaitFor<BelegartPage>();
+            ((MainFlyoutPage)app.App.MainPage).MenuPage.IstBelege.SendClicked();
+            var page = await app.WaitFor<ListViewWithFilterPage>();
+            page.SendBackButtonPressed();
+            page.SendBackButtonPressed();   // pressed again before the list is gone
+            await Task.Delay(300);
+            Assert.Same(below, app.Top);
+        }
+
         // APP-22: the update check (as the device head starts it) finds a newer app on the server, the person agrees,
         // the package is downloaded from the server and handed to the device's installer.
         [Fact]
