@@ -181,7 +181,9 @@ namespace belnetor.Mde.Next.Views
         protected override bool OnBackButtonPressed()
         {
             // Returning true marks the back press as handled, so the pop and the null result here
-            // are the only close path.
+            // are the only close path. A back press after a submit or an earlier back is ignored.
+            if (_submitted) return true;
+            _submitted = true;
             base.OnBackButtonPressed();
             Navigation.PopAsync();
             _taskCompletionSource.SetResult(null);
