@@ -342,6 +342,9 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
     }
     protected override bool OnBackButtonPressed()
     {
+        // A back press after a submit or an earlier back is ignored.
+        if (submitted) return true;
+        submitted = true;
         _navigation.PopAsync();
         // Completes ClosedTask with null so the caller can tell a cancel from a confirm.
         _taskCompletionSource.SetResult(null);

@@ -529,7 +529,10 @@ namespace belnetor.Mde.Next.Views
         protected override bool OnBackButtonPressed()
         {
             // The result is set without waiting for the pop to finish. Returning true consumes the
-            // back press so the platform does not navigate again.
+            // back press so the platform does not navigate again. A back press after a submit or an
+            // earlier back is ignored.
+            if (submitted) return true;
+            submitted = true;
             base.Navigation.PopAsync();
             _taskCompletionSource.SetResult(false);
             return true;
