@@ -125,22 +125,31 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
         };
         entry.SubmitCommand = new AsyncCommand(async () =>
         {
-            var uirequest = _mdeBuilder._belegartenEventsService.GetRequest(_mdeBuilder, _mdePos);
-            uirequest.EventName = $"{BelegartenUserInputEvents.UserInputAnalysemerkmal}.{item.MerkmalItem.MerkmalID}";
-            var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
-            // A date from the user input event is used only when it parses; otherwise the picked
-            // date stays.
-            if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out var resDate))
+            while (IsBusy) await Task.Delay(100);
+            IsBusy = true;
+            try
             {
-                entry.Date = resDate;
-            }
-            var request = _mdeBuilder._belegartenEventsService.GetRequest(BelegartenSubmitEvents.SubmitAnalysemerkmal, _mdeBuilder, _mdePos);
-            request.EventName += $".{item.MerkmalItem.MerkmalID}";
-            // A missing date is sent as the default DateTime in dd.MM.yyyy form rather than as
-            // empty.
-            request.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
+                var uirequest = _mdeBuilder._belegartenEventsService.GetRequest(_mdeBuilder, _mdePos);
+                uirequest.EventName = $"{BelegartenUserInputEvents.UserInputAnalysemerkmal}.{item.MerkmalItem.MerkmalID}";
+                var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
+                // A date from the user input event is used only when it parses; otherwise the picked
+                // date stays.
+                if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out var resDate))
+                {
+                    entry.Date = resDate;
+                }
+                var request = _mdeBuilder._belegartenEventsService.GetRequest(BelegartenSubmitEvents.SubmitAnalysemerkmal, _mdeBuilder, _mdePos);
+                request.EventName += $".{item.MerkmalItem.MerkmalID}";
+                // A missing date is sent as the default DateTime in dd.MM.yyyy form rather than as
+                // empty.
+                request.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
 
-            await _mdeBuilder.ValidateEvent(request);
+                await _mdeBuilder.ValidateEvent(request);
+            }
+            finally
+            {
+                IsBusy = false;
+            }
         });
         entry.SetBinding(IconedEntryDatePicker.DateProperty, nameof(MdeBelegPositionReferenzChAnalyse.IstwertDate));
         if (item.MerkmalItem.Nullable != -1)

@@ -113,23 +113,32 @@ namespace belnetor.Mde.Next.Views
             // default(DateTime), i.e. "01.01.0001".
             entry.SubmitCommand = new AsyncCommand(async () =>
             {
-                var uirequest = _mdeBuilder._belegartenEventsService.GetRequest(_mdeBuilder, _mdePos);
-                uirequest.EventName =
-                    $"{BelegartenUserInputEvents.UserInputUserfield}.{_className}.{field.Field}";
-                uirequest.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
-                var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
-                // The response is parsed with the current culture. An empty or unparsable response
-                // keeps the picked date.
-                if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out var resDate))
+                while (IsBusy) await Task.Delay(100);
+                IsBusy = true;
+                try
                 {
-                    entry.Date = resDate;
-                }
+                    var uirequest = _mdeBuilder._belegartenEventsService.GetRequest(_mdeBuilder, _mdePos);
+                    uirequest.EventName =
+                        $"{BelegartenUserInputEvents.UserInputUserfield}.{_className}.{field.Field}";
+                    uirequest.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
+                    var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
+                    // The response is parsed with the current culture. An empty or unparsable response
+                    // keeps the picked date.
+                    if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out var resDate))
+                    {
+                        entry.Date = resDate;
+                    }
 
-                var request = _mdeBuilder._belegartenEventsService.GetRequest(
-                    BelegartenSubmitEvents.SubmitUserField, _mdeBuilder, _mdePos);
-                request.EventName = $"{request.EventName}.{_className}.{field.Field}";
-                request.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
-                await _mdeBuilder.ValidateEvent(request);
+                    var request = _mdeBuilder._belegartenEventsService.GetRequest(
+                        BelegartenSubmitEvents.SubmitUserField, _mdeBuilder, _mdePos);
+                    request.EventName = $"{request.EventName}.{_className}.{field.Field}";
+                    request.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
+                    await _mdeBuilder.ValidateEvent(request);
+                }
+                finally
+                {
+                    IsBusy = false;
+                }
             });
 
             entry.BindingContext = field;
