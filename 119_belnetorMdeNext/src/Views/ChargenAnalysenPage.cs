@@ -7,6 +7,7 @@ using belnetor.Mde.Next.ViewModels;
 using MvvmHelpers.Commands;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
@@ -132,9 +133,10 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
                 var uirequest = _mdeBuilder._belegartenEventsService.GetRequest(_mdeBuilder, _mdePos);
                 uirequest.EventName = $"{BelegartenUserInputEvents.UserInputAnalysemerkmal}.{item.MerkmalItem.MerkmalID}";
                 var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
-                // A date from the user input event is used only when it parses; otherwise the picked
-                // date stays.
-                if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out var resDate))
+                // A date from the user input event is used only when it parses, day-first (the form
+                // dates are sent in) before the current culture; otherwise the picked date stays.
+                if (response != null && !string.IsNullOrWhiteSpace(response.Input) &&
+                    (DateTime.TryParseExact(response.Input, "d.M.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, out var resDate) || DateTime.TryParse(response.Input, out resDate)))
                 {
                     entry.Date = resDate;
                 }

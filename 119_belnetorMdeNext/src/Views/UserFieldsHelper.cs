@@ -138,9 +138,10 @@ namespace belnetor.Mde.Next.Views
                 // input.
                 uirequest.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
                 var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
-                // The returned date is parsed with the current culture, so it must be in a format
-                // that culture accepts.
-                if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out DateTime resDate))
+                // A day-first date, the form the request is sent in, is read as such; other forms
+                // are parsed with the current culture.
+                if (response != null && !string.IsNullOrWhiteSpace(response.Input) &&
+                    (DateTime.TryParseExact(response.Input, "d.M.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, out DateTime resDate) || DateTime.TryParse(response.Input, out resDate)))
                     entry.Date = resDate;
                 MdeBelegPositionHelper.RefreshBezeichnungByRequest(response, _mdeBelegPosition, true);
                 // aufrufen submitUserfield

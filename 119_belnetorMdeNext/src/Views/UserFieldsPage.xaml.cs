@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Input;
@@ -122,9 +123,11 @@ namespace belnetor.Mde.Next.Views
                         $"{BelegartenUserInputEvents.UserInputUserfield}.{_className}.{field.Field}";
                     uirequest.Input = entry.Date.GetValueOrDefault().ToString("dd.MM.yyyy");
                     var response = await _mdeBuilder.ProcessUserInputEvent(uirequest);
-                    // The response is parsed with the current culture. An empty or unparsable response
+                    // A day-first response, the form the request is sent in, is read as such; other
+                    // forms are parsed with the current culture. An empty or unparsable response
                     // keeps the picked date.
-                    if (response != null && !string.IsNullOrWhiteSpace(response.Input) && DateTime.TryParse(response.Input, out var resDate))
+                    if (response != null && !string.IsNullOrWhiteSpace(response.Input) &&
+                        (DateTime.TryParseExact(response.Input, "d.M.yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, out var resDate) || DateTime.TryParse(response.Input, out resDate)))
                     {
                         entry.Date = resDate;
                     }
