@@ -50,7 +50,6 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
 
     #region Private Fields
     private readonly Dictionary<string, object> _genEntries = new();
-    private bool inSubmit = false;
     private bool submitted = false;
     #endregion
 
@@ -191,6 +190,8 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
             ActiveBorderColor = (Color)Application.Current.Resources["BlueDarkest"],
             BindingContext = item
         };
+        // Each entry has its own flag, so a check of one entry does not drop that of another.
+        var inSubmit = false;
         iconEntry.UnfocusedCommand = new AsyncCommand(async () =>
         {
             // inSubmit drops a second run of this field's check while one is active, since unfocus
@@ -239,7 +240,7 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
             finally
             {
                 IsBusy = false;
-                this.inSubmit = false;
+                inSubmit = false;
             }
         });
         // Enter and losing focus run the same check.

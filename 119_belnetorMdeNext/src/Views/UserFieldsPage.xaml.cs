@@ -339,11 +339,12 @@ namespace belnetor.Mde.Next.Views
                 ActiveBorderColor = (Color) Xamarin.Forms.Application.Current.Resources["BlueDarkest"]
             };
 
+            var inSubmit = false;
             iconEntry.UnfocusedCommand = new AsyncCommand(async () =>
             {
                 // SubmitCommand and UnfocusedCommand are the same command, so pressing return and
                 // then losing focus would run it twice. The flag drops the second call. It is
-                // page-wide, so a call from another entry is dropped too while one runs.
+                // per entry, so a call from another entry waits on IsBusy instead.
                 if (inSubmit) return;
                 inSubmit = true;
                 while (IsBusy) await Task.Delay(100);
@@ -550,7 +551,6 @@ namespace belnetor.Mde.Next.Views
             return true;
         }
 
-        private bool inSubmit;
         private bool submitted;
 
         public UserFieldsPage(MdeBelegBuilderBase mdeBuilder, string className, UserDefinedFieldsCollection userFields,
