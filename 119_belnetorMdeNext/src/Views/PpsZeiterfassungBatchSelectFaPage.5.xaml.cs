@@ -30,7 +30,7 @@ namespace belnetor.Mde.Next.Views
                 var stackLayout5 = new StackLayout() { HorizontalOptions = LayoutOptions.FillAndExpand, Padding = new Thickness(0), Margin = new Thickness(0), Spacing = 0 };
                 // Padding 10,8,12,12 plus two 25-unit rows gives a content height of 8+25+25+12 =
                 // 70 units.
-                var grid = new Grid() { HorizontalOptions = LayoutOptions.CenterAndExpand, Padding = new Thickness(10, 8, 12, 12), Margin = new Thickness(0), RowSpacing = 0 };
+                var grid = new Grid() { HorizontalOptions = LayoutOptions.FillAndExpand, Padding = new Thickness(10, 8, 12, 12), Margin = new Thickness(0), RowSpacing = 0 };
                 grid.RowDefinitions.Add(new RowDefinition() { Height = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("25") });
                 grid.RowDefinitions.Add(new RowDefinition() { Height = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("25") });
                 grid.ColumnDefinitions.Add(new ColumnDefinition() { Width = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("*") });
