@@ -136,6 +136,29 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task BackPressedTwiceClosesMemoAndSignatureOnce()
+        {
+            // back pressed twice before the page has gone: the page closes once, the capture page stays
+            var vm = await Capture("EXS", "EX-01", "EX-2", "94", () => FillUserField("Nass"));
+            var page = await app.WaitFor<ErfassungPositionenPage>();
+            vm.ShowMdeBelegKopfInfoCommand.Execute(null);
+            var memo = await app.WaitFor<MemoPage>();
+            memo.SendBackButtonPressed();
+            memo.SendBackButtonPressed();
+            Assert.Same(page, await app.WaitFor<ErfassungPositionenPage>());
+            await app.SaveBeleg(vm);
+            await FillUserField("LS-0002");
+            var sign = await app.WaitFor<SignaturePadPage>();
+            sign.SendBackButtonPressed();
+            sign.SendBackButtonPressed();
+            Assert.Same(page, await app.WaitFor<ErfassungPositionenPage>());
+            await Task.Delay(500);
+            page.SendBackButtonPressed();
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        [Fact]
         public async Task ArticleSearchPositionListDetailsAndHeaderInfo()
         {
             // first position: EX-1 scanned; second: the article picked from the search list
