@@ -282,8 +282,7 @@ namespace belnetor.Mde.Next.Data
             var whereDelete =
                 "Mandant = @Mandant and SessionId = @SessionID and MachineID = @MachineID and MdeBelID = @MdeBelID and MdeBelPosId = @MdeBelPosID";
 
-            var sql = "delete from " + TableBeleg + " where " + whereDelete + ";";
-            sql += "delete from abaMdeBelegePositionen where " + whereDelete + ";";
+            var sql = "delete from abaMdeBelegePositionen where " + whereDelete + ";";
             sql += "delete from abaMdeBelegePositionenLadungstraeger where " + whereDelete + ";";
             sql += "delete from abaMdeBelegePositionenReferenz where " + whereDelete + ";";
             sql += "delete from abaMdeBelegePositionenReferenzCh where " + whereDelete + ";";

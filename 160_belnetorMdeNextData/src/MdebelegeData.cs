@@ -342,7 +342,6 @@ namespace belnetor.MdeNext.Data
             string q1 = $"Mandant = @Mandant and SessionId = @SessionID and MachineID = @MachineID and MdeBelID = @MdeBelID and MdeBelPosId = @mdeBelPosId";
 
             string delete =
-                $"delete from {MdeBelegeData.TableBeleg} where {q1};" +
                 $"delete from abaMdeBelegePositionen where {q1};" +
                 $"delete from abaMdeBelegePositionenLadungstraeger where {q1};" +
                 $"delete from abaMdeBelegePositionenReferenz where {q1};" +
