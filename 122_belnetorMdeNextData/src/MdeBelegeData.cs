@@ -379,6 +379,7 @@ namespace belnetor.Mde.Next.Data
             conn.Insert(serien, trans);
             conn.Insert(paletten, trans);
             conn.Insert(palettenCollies, trans);
+            conn.Insert(refCollies, trans);
 
             trans.Commit();
             if (ownTrans)

@@ -349,7 +349,8 @@ namespace belnetor.MdeNext.Data
                 $"delete from abaMdeBelegePositionenReferenzChAnalysen where {q1};" +
                 $"delete from abaMdeBelegePositionenReferenzSn where {q1};" +
                 $"delete from abaMdeBelegePositionenReferenzPal where {q1};" +
-                $"delete from abaMdeBelegePositionenReferenzPalCollis where {q1};";
+                $"delete from abaMdeBelegePositionenReferenzPalCollis where {q1};" +
+                $"delete from abaMdeBelegePositionenReferenzCollis where {q1};";
 
             foreach (var x in mdePosns)
             {
@@ -421,6 +422,7 @@ namespace belnetor.MdeNext.Data
             conn.Insert(trans, serien);
             conn.Insert(trans, paletten);
             conn.Insert(trans, palettenCollies);
+            conn.Insert(trans, refCollies);
 
             // The transaction is committed here even when the caller passed it in, and the
             // connection is closed afterwards.
