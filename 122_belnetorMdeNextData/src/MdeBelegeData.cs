@@ -370,18 +370,32 @@ namespace belnetor.Mde.Next.Data
             if (ownTrans)
                 trans = conn.BeginTransaction();
 
-            MdebelegeBuilderData.Insert(conn, trans, bilder);
-            conn.Insert(items, trans);
-            conn.Insert(posLts, trans);
-            conn.Insert(refs, trans);
-            conn.Insert(chargen, trans);
-            conn.Insert(chargenAnalysen, trans);
-            conn.Insert(serien, trans);
-            conn.Insert(paletten, trans);
-            conn.Insert(palettenCollies, trans);
-            conn.Insert(refCollies, trans);
+            try
+            {
+                MdebelegeBuilderData.Insert(conn, trans, bilder);
+                conn.Insert(items, trans);
+                conn.Insert(posLts, trans);
+                conn.Insert(refs, trans);
+                conn.Insert(chargen, trans);
+                conn.Insert(chargenAnalysen, trans);
+                conn.Insert(serien, trans);
+                conn.Insert(paletten, trans);
+                conn.Insert(palettenCollies, trans);
+                conn.Insert(refCollies, trans);
 
-            trans.Commit();
+                trans.Commit();
+            }
+            catch
+            {
+                if (ownTrans)
+                {
+                    trans.Rollback();
+                    trans.Dispose();
+                    conn.Close();
+                }
+                throw;
+            }
+
             if (ownTrans)
                 trans.Dispose();
             conn.Close();
@@ -396,11 +410,25 @@ namespace belnetor.Mde.Next.Data
             if (ownTrans)
                 trans = conn.BeginTransaction();
 
-            // Deletion runs on the same transaction that InsertPositions later commits, so removal
-            // and re-insert become visible together.
-            DeletePositions(conn, trans, items);
-            // InsertPositions commits the transaction and closes the connection
-            InsertPositions(conn, trans, items);
+            try
+            {
+                // Deletion runs on the same transaction that InsertPositions later commits, so removal
+                // and re-insert become visible together.
+                DeletePositions(conn, trans, items);
+                // InsertPositions commits the transaction and closes the connection
+                InsertPositions(conn, trans, items);
+            }
+            catch
+            {
+                if (ownTrans)
+                {
+                    trans.Rollback();
+                    trans.Dispose();
+                    conn.Close();
+                }
+                throw;
+            }
+
             if (ownTrans)
                 trans.Dispose();
         }

@@ -411,22 +411,37 @@ namespace belnetor.MdeNext.Data
                 trans = conn.BeginTransaction();
             }
 
-            // The pictures use the SqlServer Id path, so on that engine each picture's Id must be
-            // set before this call.
-            MdebelegeBuilderData.Insert(conn, trans, bilder);
-            conn.Insert(trans, items);
-            conn.Insert(trans, posLts);
-            conn.Insert(trans, refs);
-            conn.Insert(trans, chargen);
-            conn.Insert(trans, chargenAnalysen);
-            conn.Insert(trans, serien);
-            conn.Insert(trans, paletten);
-            conn.Insert(trans, palettenCollies);
-            conn.Insert(trans, refCollies);
+            try
+            {
+                // The pictures use the SqlServer Id path, so on that engine each picture's Id must be
+                // set before this call.
+                MdebelegeBuilderData.Insert(conn, trans, bilder);
+                conn.Insert(trans, items);
+                conn.Insert(trans, posLts);
+                conn.Insert(trans, refs);
+                conn.Insert(trans, chargen);
+                conn.Insert(trans, chargenAnalysen);
+                conn.Insert(trans, serien);
+                conn.Insert(trans, paletten);
+                conn.Insert(trans, palettenCollies);
+                conn.Insert(trans, refCollies);
 
-            // The transaction is committed here even when the caller passed it in, and the
-            // connection is closed afterwards.
-            trans.Commit();
+                // The transaction is committed here even when the caller passed it in, and the
+                // connection is closed afterwards.
+                trans.Commit();
+            }
+            catch
+            {
+                if (ownTrans)
+                {
+                    trans.Rollback();
+                    trans.Dispose();
+                    conn.Close();
+                }
+
+                throw;
+            }
+
             if (ownTrans)
             {
                 trans.Dispose();
@@ -472,10 +487,25 @@ namespace belnetor.MdeNext.Data
                 trans = conn.BeginTransaction();
             }
 
-            // Items are enumerated twice, once here and once in the insert, so a lazy sequence
-            // must give the same positions both times.
-            DeletePositions(conn, trans, items);
-            InsertPositions(conn, trans, items);
+            try
+            {
+                // Items are enumerated twice, once here and once in the insert, so a lazy sequence
+                // must give the same positions both times.
+                DeletePositions(conn, trans, items);
+                InsertPositions(conn, trans, items);
+            }
+            catch
+            {
+                if (ownTrans)
+                {
+                    trans.Rollback();
+                    trans.Dispose();
+                    conn.Close();
+                }
+
+                throw;
+            }
+
             if (ownTrans)
             {
                 trans.Dispose();
