@@ -230,6 +230,7 @@ namespace belnetor.Mde.Next.Data
                     finally
                     {
                         trans.Dispose();
+                        conn.Close();
                     }
                 }
             }

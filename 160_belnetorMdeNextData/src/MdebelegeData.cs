@@ -183,6 +183,7 @@ namespace belnetor.MdeNext.Data
                     finally
                     {
                         trans.Dispose();
+                        conn.Close();
                     }
                 }
             }
