@@ -238,7 +238,30 @@ namespace belnetor.Mde.Next.Data
 
         public static void Save(IDbConnection conn, IDbTransaction trans, MdeBeleg beleg, MdeBelegartenItem mdeBelegart, SollBelegUpdateMode mode, SollBelegSperrMode sperrMode)
         {
-            // delete existing
+            // delete existing; without a caller transaction the delete and the insert share one
+            // opened here, so a failing insert leaves the document in place
+            if (beleg.MdeBelID != 0 && trans == null)
+            {
+                if (conn.State != ConnectionState.Open)
+                    conn.Open();
+
+                var ownTrans = conn.BeginTransaction();
+                try
+                {
+                    Delete(conn, ownTrans, beleg.Mandant, beleg.SessionID, beleg.MachineID, beleg.MdeBelID);
+                    Insert(conn, ownTrans, beleg, mdeBelegart, mode, sperrMode);
+                }
+                catch
+                {
+                    ownTrans.Rollback();
+                    ownTrans.Dispose();
+                    conn.Close();
+                    throw;
+                }
+                ownTrans.Dispose();
+                return;
+            }
+
             if (beleg.MdeBelID != 0)
                 Delete(conn, trans, beleg.Mandant, beleg.SessionID, beleg.MachineID, beleg.MdeBelID);
 

@@ -322,8 +322,33 @@ namespace belnetor.MdeNext.Data
             //wenn wir von einem existierenden MDE-Buch ausgehen, dann zuerst löschen
             if (beleg.MdeBelID != 0)
             {
-                // With a null trans the delete runs outside the transaction that InsertBeleg
-                // opens, so a failing insert leaves the document deleted.
+                // With a null trans the delete and the insert share one transaction opened here,
+                // so a failing insert leaves the document in place.
+                if (trans == null)
+                {
+                    if (conn.State != ConnectionState.Open)
+                    {
+                        conn.Open();
+                    }
+
+                    var ownTrans = conn.BeginTransaction();
+                    try
+                    {
+                        Delete(conn, ownTrans, beleg.Mandant, beleg.SessionID, beleg.MachineID, beleg.MdeBelID);
+                        InsertBeleg(conn, ownTrans, beleg, mode, sperrMode);
+                    }
+                    catch
+                    {
+                        ownTrans.Rollback();
+                        ownTrans.Dispose();
+                        conn.Close();
+                        throw;
+                    }
+
+                    ownTrans.Dispose();
+                    return;
+                }
+
                 Delete(conn, trans, beleg.Mandant, beleg.SessionID, beleg.MachineID, beleg.MdeBelID);
             }
 
