@@ -26,7 +26,7 @@ namespace belnetor.Mde.Next.Data
         /// count followed by " Lagerplätze".
         /// </summary>
         private const string defaultIVBelegeSqlite =
-            "SELECT Mandant, ZaehllisteID AS ReferenzBelID, Zaehlliste AS Feld1 ,(select lo.USER_Standort FROM ELBELORLagerorte lo inner join ELBELORLagerplaetze l on l.Mandant = lo.Mandant and l.Lagerkennung = lo.Lagerkennung inner join abaMdeIVLagerplaetze ml on ml.Mandant = l.Mandant and ml.PlatzID = l.PlatzID  where ml.Mandant = b.Mandant and ml.ZaehllisteID = b.ZaehllisteID order by lo.USER_Standort desc limit 1) as Standort, cast(IFNULL((SELECT COUNT(*) AS Expr1 FROM  abaMdeIVLagerplaetze AS ml WHERE (Mandant = b.Mandant) AND (ZaehllisteID = b.ZaehllisteID)), 0) as text) + ' Lagerplätze' AS Feld2, NULL AS Feld3, strftime('%d.%m.%Y', b.Zaehldatum) AS Feld4, 0 AS ReferenzVorID FROM KHKIVBelege AS b WHERE (IstVerbucht = 0)";
+            "SELECT Mandant, ZaehllisteID AS ReferenzBelID, Zaehlliste AS Feld1 ,(select lo.USER_Standort FROM ELBELORLagerorte lo inner join ELBELORLagerplaetze l on l.Mandant = lo.Mandant and l.Lagerkennung = lo.Lagerkennung inner join abaMdeIVLagerplaetze ml on ml.Mandant = l.Mandant and ml.PlatzID = l.PlatzID  where ml.Mandant = b.Mandant and ml.ZaehllisteID = b.ZaehllisteID order by lo.USER_Standort desc limit 1) as Standort, cast(IFNULL((SELECT COUNT(*) AS Expr1 FROM  abaMdeIVLagerplaetze AS ml WHERE (Mandant = b.Mandant) AND (ZaehllisteID = b.ZaehllisteID)), 0) as text) || ' Lagerplätze' AS Feld2, NULL AS Feld3, strftime('%d.%m.%Y', b.Zaehldatum) AS Feld4, 0 AS ReferenzVorID FROM KHKIVBelege AS b WHERE (IstVerbucht = 0)";
 
         private static long GetNextMdeBelId()
         {
