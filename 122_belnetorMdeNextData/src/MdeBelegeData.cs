@@ -510,6 +510,8 @@ namespace belnetor.Mde.Next.Data
                 " and (InBearbeitung IS NULL OR replace(InBearbeitung, '\\', '') like '%' + @user + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen" +
                 $"{standortFilter}"
                 + " order by " + GetSortierung(conn, trans, manId, mdeBelegkennzeichen);
+            if (conn.DBEngine() == DatabaseEngine.Sqlite)
+                syntax = syntax.Replace("'%' + @user + '%'", "'%' || @user || '%'");
 
             var query =
                conn.Query<MdeBelegListItem>(
