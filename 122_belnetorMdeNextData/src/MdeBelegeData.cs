@@ -526,7 +526,7 @@ namespace belnetor.Mde.Next.Data
         public static IEnumerable<MdeBelegListItem> GetErfassteBelegeHeaders(IDbConnection conn, IDbTransaction trans, short manId, string user)
         {
             // The view name comes from the user row. A user without one gets an empty list.
-            var view = conn.ExecuteScalar<string>("select IstBelegView from abaMdeUser where UserName = @user", new { user });
+            var view = conn.ExecuteScalar<string>("select IstBelegView from abaMdeUser where UserName = @user", new { user }, trans);
             if (string.IsNullOrWhiteSpace(view))
                 return Enumerable.Empty<MdeBelegListItem>();
 
