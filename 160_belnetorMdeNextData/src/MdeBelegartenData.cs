@@ -100,9 +100,9 @@ namespace belnetor.MdeNext.Data {
     public static IEnumerable<MdeBelegartenItem> GetFavourites(IDbConnection conn, IDbTransaction trans, short manId, string userName, string arbeitsplatz) {
       string sql = "select b.* from abaMdeBelegarten b "
         + " inner join abaMdeBelegartenUserFavoriten bf on b.Kennzeichen = bf.Kennzeichen"
-        + " where b.Aktiv = -1 and bf.UserName = @userName and bf.Typ = @Typ"
+        + " where b.Aktiv = -1 and bf.UserName = @userName and bf.Mandant = @manId and bf.Typ = @Typ"
         + " order by bf.SortierIndex";
-      var items = conn.Query<MdeBelegartenItem>(sql, new { userName, Typ = FavoritTyp.Belegart }, transaction: trans);
+      var items = conn.Query<MdeBelegartenItem>(sql, new { userName, manId, Typ = FavoritTyp.Belegart }, transaction: trans);
 
       return GetMdeBelegartenWithDetails(conn, trans, manId, userName, arbeitsplatz, items);
     }
