@@ -99,7 +99,7 @@ namespace belnetor.MdeNext.Data {
     public static IEnumerable<MdeBelegartenEventItem> GetEvents(IDbConnection conn, IDbTransaction trans, short manId, string kennzeichen, string eventName) {
       // Rows for the given Kennzeichen and for '*' are grouped, so a procedure set for both runs
       // once. Events run in ascending Priority.
-      string sql = "select Mandant, Max(Kennzeichen), Priority, Event, StoredProcedure from abaMdeBelegartenEvents with (readuncommitted)"
+      string sql = "select Mandant, Max(Kennzeichen) Kennzeichen, Priority, Event, StoredProcedure from abaMdeBelegartenEvents with (readuncommitted)"
         + " where Mandant = @manId and (Kennzeichen = @kennzeichen or Kennzeichen = '*') and Event = @eventName and Aktiv = -1"
         + " group by Mandant, Priority, Event, StoredProcedure "
         + " order by priority ";
