@@ -74,4 +74,33 @@ insert into USysClassFields (Class, Field, Type, Nullable) values ('MDE-Beleg', 
         var read = conn.SelectFirstOrDefault<MdeBeleg>(null, "MachineID = @MachineID and MdeBelID = @MdeBelID", new { MachineID = "MDE1", MdeBelID = 5L });
         Assert.Equal("LS-4711", read.UserDefinedFields["USER_Lieferschein"].GetString());
     }
+
+    [Fact]
+    public void UpsertPositions_WritesTheReferenceCollies()
+    {
+        using var db = new Database();
+        var pos = new MdeBelegPosition { Mandant = 1, SessionID = 1, MachineID = "MDE1", MdeBelID = 5, MdeBelPosID = 1, Artikelnummer = "A-1" };
+        var colli = new MdeBelegPositionReferenzColli { Menge = 2 };
+        pos.Referenzen.Add(new MdeBelegPositionReferenz { Collies = { colli } });
+
+        MdeBelegeData.UpsertPositions(db.Open(), null, new[] { pos });
+        colli.Menge = 3;
+        MdeBelegeData.UpsertPositions(db.Open(), null, new[] { pos });
+
+        using var check = db.Open();
+        Assert.Equal(3m, check.QuerySingle<decimal>("select Menge from abaMdeBelegePositionenReferenzCollis where MdeBelID = 5"));
+    }
+
+    [Fact]
+    public void UpdateKeys_GivesANewParcelANumberNotUsedOnItsPallet()
+    {
+        var pal = new MdeBelegPositionReferenzPal();
+        pal.Collies.Add(new MdeBelegPositionReferenzPalColli());
+        pal.Collies.Add(new MdeBelegPositionReferenzPalColli { MdeBelPosPalColliID = 1 });
+        var referenz = new MdeBelegPositionReferenz { Paletten = { pal } };
+
+        referenz.UpdateKeys();
+
+        Assert.Equal(new[] { 2, 1 }, pal.Collies.Select(c => c.MdeBelPosPalColliID));
+    }
 }
