@@ -31,12 +31,12 @@ namespace belnetor.Mde.Next.Data
         {
 
             string sql = $"select * from ELBELORMitarbeiter where Mandant = @Mandant and Aktiv = -1 and (lower(Nummer) = lower(@nummer)";
-            // Dapper expands the list into an IN clause; the card numbers are compared against the
-            // lower-cased column, so they must already be lower case.
+            // Dapper expands the list into an IN clause; the card numbers are lower-cased like the
+            // column they are compared with.
             if(kartennummern != null && kartennummern.Any()) sql += "or lower(Kartennummer) in @kartennummern";
             sql += ") ";
 
-            return conn.QueryFirstOrDefault<MitarbeiterItem>(sql, new { Mandant = manId, nummer, kartennummern }, transaction: trans);
+            return conn.QueryFirstOrDefault<MitarbeiterItem>(sql, new { Mandant = manId, nummer, kartennummern = kartennummern?.Select(k => k?.ToLowerInvariant()).ToList() }, transaction: trans);
 
         }
 
