@@ -105,9 +105,9 @@ public static class PaletteData
     }
 
     lagerPlaetze = new();
-    // Pallets without a storage place look up place 0; any place that can't be found aborts the
+    // Pallets without a storage place (0) are skipped; any place that can't be found aborts the
     // whole load with an ArgumentException.
-    foreach (var item in palettes.Select(a => a.LagerplatzID ?? 0).Distinct())
+    foreach (var item in palettes.Select(a => a.LagerplatzID ?? 0).Where(id => id != 0).Distinct())
     {
       var lp = LagerplatzData.Get(conn, trans, manId, item);
       if (lp is null)
