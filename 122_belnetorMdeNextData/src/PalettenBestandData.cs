@@ -99,23 +99,23 @@ case
         {
             // Each select repeats the same filter on the stock view so that the six result sets
             // cover the same pallets. Mengebasis > 0 drops stock left only by rounding.
-            var getPalBest= " select * from abaPaletten p inner join abavwMdePalettenBestand tp on " +
+            var getPalBest= " select p.* from abaPaletten p where exists (select 1 from abavwMdePalettenBestand tp where " +
                 "p.Mandant = tp.Mandant and p.Versandeinheit = tp.Versandeinheit and p.Belegjahr = tp.BelegJahr " +
-                "where tp.Mandant = @manId " +
+                "and tp.Mandant = @manId " +
                 "and tp.LagerplatzID = @platzId " +
                 "and tp.Artikelnummer = @artikelnummer " +
                 "and tp.AuspraegungID = @auspraegungId " +
                     // wegen des Rundungsfehlers Null setzen
-                "and tp.Mengebasis > 0; " +
+                "and tp.Mengebasis > 0); " +
                 // Ladungsträger
-                "select * from abaPalettenLadungstraeger p inner join abavwMdePalettenBestand tp on p.Mandant = tp.Mandant " +
+                "select p.* from abaPalettenLadungstraeger p where exists (select 1 from abavwMdePalettenBestand tp where p.Mandant = tp.Mandant " +
                 "and p.Versandeinheit = tp.Versandeinheit and p.Belegjahr = tp.BelegJahr " +
-                "where tp.Mandant = @manId " +
+                "and tp.Mandant = @manId " +
                 "and tp.LagerplatzID = @platzId " +
                 "and tp.Artikelnummer = @artikelnummer " +
                 "and tp.AuspraegungID = @auspraegungId " +
                     // wegen des Rundungsfehlers Null setzen
-                "and tp.Mengebasis > 0; " +
+                "and tp.Mengebasis > 0); " +
                 // PalPos
                 "select * from abaPalettenPos p inner join abavwMdePalettenBestand tp on p.Mandant = tp.Mandant " +
                 "and p.Versandeinheit = tp.Versandeinheit and p.Belegjahr = tp.BelegJahr and p.StId = tp.StId " +
