@@ -88,7 +88,7 @@ namespace belnetor.MdeNext.Data
 				var query = "select Mandant, SessionId, MachineID, MdeBelID, MdeBelPosID, SperrStatus, InBearbeitung from abaMdeBelegePositionen " +
 					" where Mandant = @manId and SessionId = @sessionId and MachineId = @machineId and MdeBelId = @mdeBelId and MdeBelPosID = @mdeBelPosID";
 				var mdeBelegPosition = conn.QueryFirstOrDefault<MdeBelegPosition>(query, new { manId, sessionId, machineId, mdeBelId, mdeBelPosId }, trans) ?? throw new KeyNotFoundException("Position nicht gefunden.");
-				if (!string.IsNullOrWhiteSpace(mdeBelegPosition.InBearbeitung) && !mdeBelegPosition.InBearbeitung.ToLower().Contains(user.ToLower()))
+				if (!string.IsNullOrWhiteSpace(mdeBelegPosition.InBearbeitung) && !mdeBelegPosition.InBearbeitung.Split(',').Select(x => x.Trim().ToLower()).Contains(user.ToLower()))
 					throw new ReadOnlyException($"Position durch Benutzer {mdeBelegPosition.InBearbeitung} gesperrt.");
 				mdeBelegPosition.InBearbeitung = user;
 				mdeBelegPosition.SperrStatus = 1;
