@@ -223,7 +223,7 @@ namespace belnetor.Mde.Next.Data
       // text, so it must be a valid view or table name. The '+' concatenation in the like pattern
       // is SQL Server syntax.
       var sql = "select * from " + art.SollbelegView  + " where Mandant = @manId  and (InBearbeitung IS NULL OR " +
-                "replace(InBearbeitung, '\\', '') like '%' + @user + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen";
+                "replace(InBearbeitung, '\\', '') like '%' + replace(@user, '\\', '') + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen";
 
       var collection = conn.Query<MdeBelegListItem>(sql, new { manId, user, mdeBelegkennzeichen }, trans, true);
       // The SQL like filter matches substrings, so this narrows the result to exact entries of the
