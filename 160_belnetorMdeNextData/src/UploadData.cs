@@ -57,6 +57,7 @@ namespace belnetor.MdeNext.Data
 
                 GescanntePositionenData.Save(conn, trans, upload.GescanntePositionen);
 
+                if (upload.MdeRueckmeldungen != null)
                 foreach (MdeRueckMeldungenItem mrm in upload.MdeRueckmeldungen)
                 {
                     MdeRueckmeldungenData.InsertFaBelegeZeits(conn, trans, manId, mrm);
