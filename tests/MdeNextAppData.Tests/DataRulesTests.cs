@@ -52,6 +52,15 @@ namespace MdeNextAppData.Tests
         }
 
         [Fact]
+        public void Clone_keeps_the_storage_place_and_counts_the_serials()
+        {
+            var copy = new MengePosition { LagerPlatzId = 7 }.AddSerienNr("S1").AddSerienNr("S2").Clone();
+
+            Assert.Equal(7, copy.LagerPlatzId);
+            Assert.Equal(2m, copy.MengeBasis);
+        }
+
+        [Fact]
         public void Packaging_unit_counts_in_sales_units_and_missing_units_fall_back_to_base()
         {
             var calc = new MengenCalculator("Stk", 0, null, null, null, "Krt", 6, 0, "Pal", 4, 0);

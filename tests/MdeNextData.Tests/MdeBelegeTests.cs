@@ -57,6 +57,27 @@ public class MdeBelegeTests
     }
 
     [Fact]
+    public void SollBeleg_Get_LoadsTheTargetHeader()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        SeedTarget(conn);
+
+        Assert.Equal("WE", SollBelegData.Get(conn, null, 1, 0, "SERVER", 100).MdeBelegkennzeichen);
+    }
+
+    [Fact]
+    public void SollBeleg_Lock_IsRefusedToAUserWhoseNameIsOnlyPartOfTheHolders()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        SeedTarget(conn);
+
+        Assert.Throws<System.Data.ReadOnlyException>(() => SollBelegData.LockBeleg(conn, null, 1, 0, "SERVER", 100, "ann"));
+        Assert.Equal("anna", conn.ExecuteScalar<string>("select InBearbeitung from abaMdeBelege where MdeBelID = 100"));
+    }
+
+    [Fact]
     public void UserDefinedFields_AreWrittenAndReadWithTheEntity()
     {
         using var db = new Database();
