@@ -16,9 +16,9 @@ namespace belnetor.Extensions.Data.FromSage
             for (f = line.IndexOf(param); f >= 0; f = line.IndexOf(param, f + 1))
             {
                 i = f + param.Length;
-                while (line[i] == ' ')
+                while (i < line.Length && line[i] == ' ')
                     i++;
-                if (line[i] == ':' && line[i + 1] == '=')
+                if (i + 1 < line.Length && line[i] == ':' && line[i + 1] == '=')
                 {
                     i = i + 2;
                     int m = line.IndexOf(';', i);
