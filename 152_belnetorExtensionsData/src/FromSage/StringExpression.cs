@@ -35,7 +35,7 @@ namespace belnetor.Extensions.Data.FromSage
         public static string SetParameter(string expression, string parameter, string value, bool firstPosition = false)
         {
             string nExpression;
-            if (expression.IndexOf(parameter) < 0)
+            if (!expression.Split(';').Any(s => s.StartsWith(parameter + ":=")))
             {
                 if (firstPosition)
                     nExpression = parameter + ":=" + value + ";" + expression;
@@ -51,8 +51,7 @@ namespace belnetor.Extensions.Data.FromSage
                 }
                 else
                 {
-                    string previousValue = GetParameter(expression, parameter, "");
-                    nExpression = expression.Replace(String.Format("{0}:={1}", parameter, previousValue), String.Format("{0}:={1}", parameter, value));
+                    nExpression = String.Join(";", expression.Split(';').Select(s => s.StartsWith(parameter + ":=") ? String.Format("{0}:={1}", parameter, value) : s));
                 }
             }
 
