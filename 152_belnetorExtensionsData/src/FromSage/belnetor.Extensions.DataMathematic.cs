@@ -155,9 +155,8 @@ namespace belnetor.Extensions.Data.FromSage
             }
             catch
             {
-                // Digit runs beyond Int32, or other errors, return this fixed text instead of
-                // throwing.
-                return "Resources.Overflow";
+                // Digit runs beyond Int32, or other errors, are passed on to the caller.
+                throw;
             }
         }
 
