@@ -184,7 +184,7 @@ namespace belnetor.Data
 
         /// <summary>
         /// Returns one check digit from a digit-table recursion. Inputs that count as numeric but
-        /// hold non-digit characters such as '-' or '.' give an index out of range.
+        /// hold non-digit characters such as '-' or '.' give empty text.
         /// </summary>
         public static string Modulo10(string number)
         {
@@ -199,6 +199,8 @@ namespace belnetor.Data
             for (i = 0; i <= (number.Length - 1); i++)
             {
                 digit = (int)number[i] - 48;
+                if (digit < 0 || digit > 9)
+                    return string.Empty;
                 product = (int)ntab[product + digit] - 48;
             }
 
