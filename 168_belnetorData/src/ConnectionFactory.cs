@@ -36,7 +36,7 @@ public static class ConnectionFactory
         }
         else if (engine == DatabaseEngine.SqlServer)
         {
-            return $"Server = {dataConn.Server};Database = {dataConn.Database};User Id = {dataConn.User};Password = {dataConn.Password}";
+            return new SqlConnectionStringBuilder { DataSource = dataConn.Server ?? "", InitialCatalog = dataConn.Database ?? "", UserID = dataConn.User ?? "", Password = dataConn.Password ?? "" }.ConnectionString;
         }
         throw new NotImplementedException();
     }
