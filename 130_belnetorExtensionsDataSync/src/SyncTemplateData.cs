@@ -36,7 +36,7 @@ namespace belnetor.Extensions.DataSync
         }
         public static SyncBookmark GetServerBookmark(IDbConnection conn, IDbTransaction trans, string appName, string appVersion)
         {
-            var sql = "select DbOverwriteBookmark, convert(bigint, @@DBTS) Bookmark from abaSyncVersionTemplate where AppName = @appName";
+            var sql = "select DbOverwriteBookmark, convert(bigint, @@DBTS) Bookmark from abaSyncVersionTemplate where AppName = @appName and AppVersion = @appVersion";
             return conn.QueryFirstOrDefault<SyncBookmark>(sql, new { appName = appName, appVersion = appVersion }, trans);
         }
 
