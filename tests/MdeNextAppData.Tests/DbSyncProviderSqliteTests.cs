@@ -57,6 +57,21 @@ namespace MdeNextAppData.Tests
         }
 
         [Fact]
+        public async Task Sync_with_a_failing_insert_fails_and_keeps_the_local_bookmark()
+        {
+            using (var db = new SqliteConnection("Data Source=" + _conn.GetDatabaseFullFilePath()))
+                db.Execute("create table abaSyncBookmark(AppId int not null, Bookmark text null, DbOverwriteBookmark int null, LastSync int null, primary key(AppId));" +
+                           "insert into abaSyncBookmark values (1, '5', 1, 0);");
+            var sync = Provider(r => r.RequestUri.AbsolutePath.EndsWith("/Bookmark")
+                ? Json("{\"appId\":1,\"bookmark\":9,\"dbOverwriteBookmark\":1,\"lastSync\":0}")
+                : Json("{\"Table\":\"abaMdeUser\",\"Data\":[\"UserName,Aktiv\",\"'anna',-1\"]}"));
+
+            await Assert.ThrowsAsync<SqliteException>(() => sync.SyncAsync(true));
+
+            Assert.Equal(5, sync.GetLocalBookmark().Bookmark);
+        }
+
+        [Fact]
         public async Task Sync_without_a_local_file_downloads_the_database()
         {
             var sync = Provider(r => r.RequestUri.AbsolutePath.EndsWith("/Bookmark")
