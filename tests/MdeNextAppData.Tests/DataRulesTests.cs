@@ -29,6 +29,18 @@ namespace MdeNextAppData.Tests
             Assert.Empty(BarCodeParser.Parse("10ABC", null));
         }
 
+        [Fact]
+        public void Parameter_text_finds_whole_names_only()
+        {
+            Assert.Equal("P", belnetor.Extensions.Data.FromSage.StringExpression.GetParameter("Lager L1;Lager:=P", "Lager", "-"));
+            Assert.Equal("-", belnetor.Extensions.Data.FromSage.StringExpression.GetParameter("A:=1;Lager", "Lager", "-"));
+            Assert.Equal("MaxLager:=9;Lager:=5", belnetor.Extensions.Data.FromSage.StringExpression.SetParameter("MaxLager:=9", "Lager", "5"));
+        }
+
+        [Fact]
+        public void Stamp_of_the_years_2000_to_2009_gives_its_date() =>
+            Assert.Equal(new DateTime(2005, 3, 4, 5, 6, 7, 8), 50304050607008L.ToDateTime());
+
         static ArtikelItem Artikel(short modus)
         {
             var art = new ArtikelItem { UserDefinedFields = new UserDefinedFieldsCollection("Artikel") };
