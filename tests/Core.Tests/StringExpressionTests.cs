@@ -12,6 +12,7 @@ namespace Core.Tests
         [InlineData("Lager L1;Lager:=P", "Lager", "P")]
         [InlineData("MaxLager:=9;Lager:=L1", "Lager", "9")]
         [InlineData("Lager  :=L2", "Lager", "L2")]
+        [InlineData("Lager:=L1;Platz", "Platz", "default")]
         public void GetParameter(string line, string name, string expected) => Assert.Equal(expected, line.GetParameter(name, "default"));
 
         [Fact]
@@ -25,5 +26,8 @@ namespace Core.Tests
             Assert.Equal("2", line.GetParameter("B", null));
             Assert.Equal("3", line.SetParameter("C", "3").GetParameter("C", null));
         }
+
+        [Fact]
+        public void SetParameter_NamePartOfAnotherKey_IsAdded() => Assert.Equal("MaxLager:=9;Lager:=5", "MaxLager:=9".SetParameter("Lager", "5"));
     }
 }
