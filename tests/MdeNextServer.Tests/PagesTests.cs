@@ -18,4 +18,12 @@ public class PagesTests(ServerFixture server)
         Assert.Contains("B-1001", board);
         Assert.Contains("background-color:#FF0000", board);
     }
+
+    [Fact]
+    public async Task An_unknown_address_shows_the_not_found_message()
+    {
+        var response = await server.Client.GetAsync("/no_such_page");
+        response.EnsureSuccessStatusCode();
+        Assert.Contains("Sorry, there's nothing at this address.", await response.Content.ReadAsStringAsync());
+    }
 }
