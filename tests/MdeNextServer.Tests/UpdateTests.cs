@@ -27,4 +27,14 @@ public class UpdateTests(ServerFixture server)
         using var gzip = new GZipStream(await response.Content.ReadAsStreamAsync(), CompressionMode.Decompress);
         Assert.Equal("apk 1.4.2", await new StreamReader(gzip).ReadToEndAsync());
     }
+
+    [Fact]
+    public async Task A_tag_number_before_the_version_of_an_app_file_is_not_taken_for_its_version()
+    {
+        var folder = Path.Combine(AppContext.BaseDirectory, "Update");
+        Directory.CreateDirectory(folder);
+        File.WriteAllText(Path.Combine(folder, "belnetor.mde.next_x86_1.10.0.apk"), "apk x86 1.10.0");
+
+        Assert.Equal("1.10.0", await server.Client.GetStringAsync("api/update/GetLatestVersion/Android"));
+    }
 }
