@@ -104,6 +104,23 @@ namespace GeplanteAufgaben.Tests
             }
         }
 
+        [Fact]
+        public void Email_sends_nothing_more_once_the_task_is_cancelled()
+        {
+            using (var man = Open("Email.sql"))
+            {
+                var conn = man.MainDevice.ConnectionAdoNet.RealConnection;
+                conn.Execute("UPDATE abaSysConfig SET Value = @Port WHERE Tree = 'Email' AND Property = 'Port'", new { Port = FreePort().ToString() });
+                ConnectionsManager.Instance.AttachGlobalConnection(new DataConnection { Database = man.MainDevice.DatabaseFile });
+
+                _catalog.Run("Email", "", man, man.Id, conn, new CancellationToken(true), null);
+
+                var row = conn.QuerySingle("SELECT IstGesendet, IstFehlgeschlagen FROM abaMailVersand");
+                Assert.Equal(0, (int)row.IstGesendet);
+                Assert.Equal(0, (int)row.IstFehlgeschlagen);
+            }
+        }
+
         private static int FreePort()
         {
             var l = new TcpListener(IPAddress.Loopback, 0);
