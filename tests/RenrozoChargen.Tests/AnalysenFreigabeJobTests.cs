@@ -79,5 +79,19 @@ namespace RenrozoChargen.Tests
                 Assert.True(PpsFaBelegePositionenAnalysenMerkmaleData.FaBelegePositionMitAnalysenMerkmalen(man, 5001, 1));
             }
         }
+
+        // RNZ-24: a characteristic read twice, with its ratings and repetitions, is equal, row versions included.
+        [Fact]
+        public void AnalysenMerkmale_ReadTwiceEqual()
+        {
+            using (var man = RenrozoDatabase.Open())
+            {
+                var first = ArtikelAnalysenMerkmaleData.Get(man, "K-100", 0, true).Single(i => i.MerkmalID == 1);
+                var second = ArtikelAnalysenMerkmaleData.Get(man, "K-100", 0, true).Single(i => i.MerkmalID == 1);
+                Assert.NotNull(first.Timestamp);
+                Assert.True(first.Equals(second));
+                Assert.True(first.AnalysenMerkmal.Equals(second.AnalysenMerkmal));
+            }
+        }
     }
 }
