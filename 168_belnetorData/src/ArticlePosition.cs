@@ -36,12 +36,12 @@ namespace belnetor.Data
         public decimal MengeBasis { get; set; }
 
         /// <summary>
-        /// Copies through Merge, so the quantity, batches and serials carry over but LagerPlatzId
-        /// stays 0.
+        /// Copies through Merge, so the quantity, batches and serials carry over; LagerPlatzId is
+        /// copied too.
         /// </summary>
         public MengePosition Clone()
         {
-            var res = new MengePosition();
+            var res = new MengePosition() { LagerPlatzId = this.LagerPlatzId };
             res.Merge(this);
             return res;
         }
