@@ -516,11 +516,11 @@ namespace belnetor.Mde.Next.Data
             var query =
                conn.Query<MdeBelegListItem>(
                    syntax,
-                   new { manId, user, mdeBelegkennzeichen, standort },
+                   new { manId, user = user.Replace(@"\", ""), mdeBelegkennzeichen, standort },
                    trans);
 
             // Soll-Belege, bei denen man alle Posiitionen selber bereits bearbeitet hat, darf man nicht nochmal öffnen
-            return query.Where(a => string.IsNullOrEmpty(a.InBearbeitung) || a.InBearbeitung.Replace(@"\", "").Split(',').Select(x => x.Trim().ToLower()).Contains(user.ToLower()));
+            return query.Where(a => string.IsNullOrEmpty(a.InBearbeitung) || a.InBearbeitung.Replace(@"\", "").Split(',').Select(x => x.Trim().ToLower()).Contains(user.Replace(@"\", "").ToLower()));
         }
 
         public static IEnumerable<MdeBelegListItem> GetErfassteBelegeHeaders(IDbConnection conn, IDbTransaction trans, short manId, string user)

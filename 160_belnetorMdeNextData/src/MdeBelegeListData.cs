@@ -80,13 +80,13 @@ namespace belnetor.MdeNext.Data
 			var query = $@"select * from {view} where Mandant = @manId  and (InBearbeitung IS NULL OR replace(InBearbeitung, '\', '') like '%' + @user + '%') and MdeBelegkennzeichen = @mdeBelegkennzeichen{standortFilter} order by {GetSortierung(conn, trans, manId, mdeBelegkennzeichen)}";
 			if (conn.DBEngine() == DatabaseEngine.SQLite)
 				query = query.Replace("'%' + @user + '%'", "'%' || @user || '%'");
-			var result = conn.Query<MdeBelegListItem>(query, new { manId, user, mdeBelegkennzeichen, standort }, trans);
+			var result = conn.Query<MdeBelegListItem>(query, new { manId, user = user.Replace("\\", ""), mdeBelegkennzeichen, standort }, trans);
 
 			// Keeps unlocked rows and rows whose comma-separated lock list contains the user as a
 			// whole entry. The comparison ignores case, whitespace and backslashes. For example,
 			// user "ab" passes the LIKE on "xab,c" but is dropped here.
 			return result.Where(a => string.IsNullOrEmpty(a.InBearbeitung) ||
-									 a.InBearbeitung.Replace("\\", "").Split(',').Select(x => x.Trim().ToLower()).Contains(user.ToLower()));
+									 a.InBearbeitung.Replace("\\", "").Split(',').Select(x => x.Trim().ToLower()).Contains(user.Replace("\\", "").ToLower()));
 		}
 		/// <summary>
 		/// Returns one counter per document type. A type whose query throws, such as an unknown
