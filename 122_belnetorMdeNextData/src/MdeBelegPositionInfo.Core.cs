@@ -144,12 +144,12 @@ namespace belnetor.Mde.Next.Data
                 // Batch wins over serial number; whitespace-only values count as unset.
                 if (!string.IsNullOrWhiteSpace(Charge))
                 {
-                    return "Charge";
+                    return Charge;
                 }
 
                 if (!string.IsNullOrWhiteSpace(Seriennummer))
                 {
-                    return "Seriennummer";
+                    return Seriennummer;
                 }
 
                 return null;
