@@ -8,7 +8,7 @@ namespace belnetor.MdeNext.Data
     public static class LagerplaetzeCache
     {
         /// <summary>
-        /// Keyed only by connection name; manId is not part of the key.
+        /// Keyed by connection name and manId.
         /// </summary>
         static readonly ConcurrentDictionary<string, LagerplatzDataCache> _cache = new ConcurrentDictionary<string, LagerplatzDataCache>();
 
@@ -24,16 +24,17 @@ namespace belnetor.MdeNext.Data
         {
             // A cached entry is returned without reloading, so storage places changed later are
             // not seen here.
-            if(_cache.TryGetValue(dataConnName, out var cache))
+            var key = dataConnName + "|" + manId;
+            if(_cache.TryGetValue(key, out var cache))
             {
                 return cache;
             }
 
-            var newCache = LagerplatzDataCache.Instance(conn, trans, manId);
+            var newCache = LagerplatzDataCache.Load(conn, trans, manId);
 
             // If another thread adds first, TryAdd fails and this caller still returns its own
             // object.
-            _cache.TryAdd(dataConnName, newCache);
+            _cache.TryAdd(key, newCache);
 
             return newCache;
         }
@@ -83,6 +84,11 @@ namespace belnetor.MdeNext.Data
             return _instance;
         }
 
+        internal static LagerplatzDataCache Load(IDbConnection conn, IDbTransaction trans, short manId)
+        {
+            return new LagerplatzDataCache(GetLagerplaetze(conn, trans, manId));
+        }
+
         static List<LagerplaetzeItem> GetLagerplaetze(IDbConnection conn, IDbTransaction trans, short manId)
         {
             var lpSql = @"select l.* from ELBELORLagerplaetze as l with (readuncommitted) 
@@ -117,9 +123,7 @@ namespace belnetor.MdeNext.Data
         /// <returns></returns>
         public LagerplaetzeItem Get(int platzId)
         {
-            // Reads the static instance, so the result is the same whichever cache object it is
-            // called on.
-            return _instance.Lagerplaetze.FirstOrDefault(a => a.PlatzID == platzId);
+            return Lagerplaetze.FirstOrDefault(a => a.PlatzID == platzId);
         }
 
         /// <summary>
@@ -137,14 +141,14 @@ namespace belnetor.MdeNext.Data
             // search below runs instead.
             if (isnum && platzId > 0)
             {
-                data = _instance.Lagerplaetze.Where(a => a.PlatzID == platzId);
+                data = Lagerplaetze.Where(a => a.PlatzID == platzId);
             }
 
             if (!data.Any())
             {
                 // An empty search returns all places; otherwise the match is case-insensitive and
                 // ignores places with no Kurzbezeichnung.
-                data = string.IsNullOrWhiteSpace(input.Search) ? _instance.Lagerplaetze : _instance.Lagerplaetze.Where(a => !string.IsNullOrWhiteSpace(a.Kurzbezeichnung) && a.Kurzbezeichnung.ToLower().Contains(input.Search.ToLower()));
+                data = string.IsNullOrWhiteSpace(input.Search) ? Lagerplaetze : Lagerplaetze.Where(a => !string.IsNullOrWhiteSpace(a.Kurzbezeichnung) && a.Kurzbezeichnung.ToLower().Contains(input.Search.ToLower()));
             }
 
             var result = new SearchResult<LagerplaetzeItem>
