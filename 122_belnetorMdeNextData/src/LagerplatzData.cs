@@ -113,12 +113,12 @@ namespace belnetor.Mde.Next.Data
 
             if (!result.Any()) return new SearchResult<LagerplaetzeItem>() { TotalItems = 0 };
 
-            // TotalItems counts all hits, before the exact-ID narrowing below.
             var resultsPaged = new SearchResult<LagerplaetzeItem>() { Page = input.Page == 0 ? 1 : input.Page, PageSize = input.PageSize, TotalItems = result.Count() };
 
             // If one hit has exactly the searched PlatzID, only that hit is kept, e.g. searching
             // "12" drops "A12" when PlatzID 12 exists.
             if (result.Any(a => a.PlatzID == platzId)) result = result.Where(a => a.PlatzID == platzId);
+            resultsPaged.TotalItems = result.Count();
             resultsPaged.Items = input.PageSize == 0 ? result : result.Skip(resultsPaged.PageSize * (resultsPaged.Page-1)).Take(input.PageSize);            
 
             InitLagerorte(conn, trans, manId, result);
