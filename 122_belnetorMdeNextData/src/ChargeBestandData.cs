@@ -82,9 +82,10 @@ namespace belnetor.Mde.Next.Data
                 tsql += " and isnull(b.lagerplatzid, @platzId) = @platzId";
             if (DatabaseState.HasRvb)
                 tsql += " and c.AuspraegungID = b.AuspraegungID";
+            tsql += " and b.AuspraegungID = @auspraegungID";
             tsql += @" where c.Mandant = @mandant and c.Artikel = @artikel and c.Charge in @chargen";
             if (DatabaseState.HasRvb)
-                tsql += " and isnull(b.AuspraegungID, @auspraegungID)  = @auspraegungID ";
+                tsql += " and isnull(b.AuspraegungID, @auspraegungID)  = @auspraegungID and c.AuspraegungID = @auspraegungID";
             tsql += " group by c.Mandant, c.Artikel, b.AuspraegungID, c.Charge, c.Verfallsdatum";
             if (platzId != 0)
                 tsql += ", isnull(b.lagerplatzid, @platzId)";
