@@ -448,8 +448,8 @@ namespace belnetor.Mde.Next.Data
                                                                    arts
                                                                }, trans).ToList();
 
-            // Variants are filtered by article and variant id separately, so a cross combination
-            // of two split rows can also match.
+            // Variants are read by article and variant id separately; only the pairs of a split
+            // row are attached below.
             sql = " select av.*, vt.AuspraegungText from ELBELORArtikelVarianten as av with (readuncommitted) "
                         + " inner join ELBELORVariantenAnzeigeTexte as vt with (readuncommitted) on av.Mandant = vt.Mandant and av.AuspraegungID = vt.AuspraegungID "
                         + " where av.Mandant = @manId and av.Artikelnummer in @arts and av.AuspraegungID in @vars";
@@ -466,7 +466,7 @@ namespace belnetor.Mde.Next.Data
 
             foreach (var item in result)
             {
-                item.Varianten = vars.Where(a => a.Artikelnummer == item.Artikelnummer).ToList();
+                item.Varianten = vars.Where(a => a.Artikelnummer == item.Artikelnummer && items.Any(s => s.ArtikelnummerSplit == a.Artikelnummer && s.AuspraegungIDSplit == a.AuspraegungID)).ToList();
             }
 
             return result;
