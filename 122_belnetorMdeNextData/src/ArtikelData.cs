@@ -75,7 +75,7 @@ namespace belnetor.Mde.Next.Data
 
             // Only one leading zero is removed for the number and matchcode match. For example,
             // "0123" is searched as "%123%".
-            if (!string.IsNullOrWhiteSpace(search) && search.StartsWith("0"))
+            if (!string.IsNullOrWhiteSpace(search) && search.Length > 1 && search.StartsWith("0"))
                 search = search.Substring(1);
 
             int count = conn.ExecuteScalar<int>(countSql,
