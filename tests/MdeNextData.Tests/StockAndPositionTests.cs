@@ -1,0 +1,38 @@
+using belnetor.MdeNext.Data;
+using Dapper;
+
+namespace MdeNextData.Tests;
+
+public class StockAndPositionTests
+{
+    [Fact]
+    public void Batch_stock_counts_only_the_requested_variant_and_an_exact_place_id_is_the_only_hit()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        // The schema has the optional pallet tables, so batches are kept per variant (HasRvb).
+        DatabaseState.Init(conn);
+        conn.Execute(@"insert into ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge) values (1, 'A-1', 1, 'C1'), (1, 'A-1', 2, 'C1')");
+        conn.Execute(@"insert into ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand)
+                       values (1, 1, 12, 'A-1', 1, 'C1', 5)");
+        conn.Execute(@"insert into ELBELORLagerplaetze (Mandant, PlatzID, Lagerkennung, Kurzbezeichnung) values (1, 12, 'L1', 'P-12'), (1, 5, 'L1', 'A12')");
+
+        var stock = ChargeBestandData.GetChargeBestand(conn, null, 1, 0, "A-1", 1, new[] { "C1" }).ToList();
+        var places = LagerplatzData.Search(conn, null, 1, new SearchParameters { Search = "12" });
+
+        Assert.Equal(5m, Assert.Single(stock).Bestand);
+        Assert.Equal((1, 12), (places.TotalItems, Assert.Single(places.Items).PlatzID));
+    }
+
+    [Fact]
+    public void Failed_capture_is_an_error_and_a_batch_row_shows_its_batch_and_a_clone_owns_its_references()
+    {
+        var pos = new MdeBelegPosition { Artikelnummer = "A-1" };
+        pos.Referenzen.Add(new MdeBelegPositionReferenz { Parent = pos, Chargen = { new MdeBelegPositionReferenzCh { Charge = "C-7" } } });
+        var clone = pos.Clone(true);
+
+        Assert.Equal(BelegStatus.Error, new MdeBelegInfoItem { Status = 1, IstVerarbeitet = 0 }.BelegStatus);
+        Assert.Equal("C-7", MdeBelegPositionInfoItem.FromMdeBelegPosition(pos).Single().ChargeSerienBezeichnung);
+        Assert.Same(clone, clone.Referenzen[0].Parent);
+    }
+}
