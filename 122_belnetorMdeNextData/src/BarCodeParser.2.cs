@@ -592,7 +592,10 @@ namespace belnetor.Mde.Next.Data
                 }
 
                 var value = input.Substring(template.AI.Length, template.Length);
-                var date = DateTime.ParseExact(value, template.ExtractFormat,
+                // Day 00 of a best-before or expiry date means the last day of that month.
+                var date = value.EndsWith("00") && (template.Name == Mindesthaltbarkeitdatum || template.Name == Verfallsdatum)
+                    ? DateTime.ParseExact(value.Substring(0, 4), "yyMM", System.Globalization.CultureInfo.InvariantCulture).AddMonths(1).AddDays(-1)
+                    : DateTime.ParseExact(value, template.ExtractFormat,
                     System.Globalization.CultureInfo.InvariantCulture);
                 // Years parsed below 2000 are moved forward a century so that they land in 2000 or
                 // later. The date is stored via DateTime.ToString, so the text depends on the
