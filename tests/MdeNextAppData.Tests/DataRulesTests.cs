@@ -1,5 +1,6 @@
 using System;
 using System.Globalization;
+using System.Linq;
 using belnetor.Extensions.Data;
 using belnetor.Mde.Next.Data;
 using Xunit;
@@ -40,6 +41,27 @@ namespace MdeNextAppData.Tests
         [Fact]
         public void Stamp_of_the_years_2000_to_2009_gives_its_date() =>
             Assert.Equal(new DateTime(2005, 3, 4, 5, 6, 7, 8), 50304050607008L.ToDateTime());
+
+        [Fact]
+        public void Best_before_day_00_is_the_last_day_of_the_month()
+        {
+            var pos = BarCodeParser.Parse("0104012345678901" + "17251100" + "10ABC123", null).GetBarcodeScannPosition();
+
+            Assert.Equal(("ABC123", (DateTime?)new DateTime(2025, 11, 30)), (pos.Charge.Charge, pos.Charge.MHD));
+            Assert.Equal(new DateTime(2025, 11, 30), new BarCodeResult { ["Mindesthaltbarkeitdatum"] = "251100" }.ChargeMHD);
+        }
+
+        [Fact]
+        public void Failed_capture_is_an_error_and_a_batch_row_shows_its_batch_and_a_clone_owns_its_references()
+        {
+            var pos = new MdeBelegPosition { Artikelnummer = "A-1" };
+            pos.Referenzen.Add(new MdeBelegPositionReferenz { Parent = pos, Chargen = { new MdeBelegPositionReferenzCh { Charge = "C-7" } } });
+            var clone = pos.Clone();
+
+            Assert.Equal(BelegStatus.Error, new MdeBelegInfoItem { Status = 1, IstVerarbeitet = 0 }.BelegStatus);
+            Assert.Equal("C-7", MdeBelegPositionInfoItem.FromMdeBelegPosition(pos).Single().ChargeSerienBezeichnung);
+            Assert.Same(clone, clone.Referenzen[0].Parent);
+        }
 
         static ArtikelItem Artikel(short modus)
         {
