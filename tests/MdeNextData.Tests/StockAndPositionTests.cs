@@ -25,6 +25,22 @@ public class StockAndPositionTests
     }
 
     [Fact]
+    public void Split_targets_get_only_their_own_variant()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        conn.Execute(@"insert into ELBELORPpsArtikelSplit (Mandant, ArtikelnummerQuelle, AuspraegungIDQuelle, SplitIndex, ArtikelnummerSplit, AuspraegungIDSplit)
+                       values (1, 'S', 0, 1, 'T1', 1), (1, 'S', 0, 2, 'T2', 2)");
+        conn.Execute(@"insert into ELBELORArtikel (Mandant, Artikelnummer) values (1, 'T1'), (1, 'T2')");
+        conn.Execute(@"insert into ELBELORArtikelVarianten (Mandant, Artikelnummer, AuspraegungID) values (1, 'T1', 1), (1, 'T1', 2), (1, 'T2', 1), (1, 'T2', 2)");
+        conn.Execute(@"insert into ELBELORVariantenAnzeigeTexte (Mandant, AuspraegungID) values (1, 1), (1, 2)");
+
+        var targets = ArtikelData.GetSplitArtikeln(conn, null, 1, "S", 0)!.OrderBy(a => a.Artikelnummer);
+
+        Assert.Equal(new[] { "T1:1", "T2:2" }, targets.SelectMany(a => a.Varianten.Select(v => a.Artikelnummer + ":" + v.AuspraegungID)));
+    }
+
+    [Fact]
     public void Failed_capture_is_an_error_and_a_batch_row_shows_its_batch_and_a_clone_owns_its_references()
     {
         var pos = new MdeBelegPosition { Artikelnummer = "A-1" };
