@@ -63,6 +63,18 @@ namespace MdeNextAppData.Tests
             Assert.Same(clone, clone.Referenzen[0].Parent);
         }
 
+        [Fact]
+        public void Open_orders_for_time_booking_load_from_the_device_database()
+        {
+            using var conn = new Microsoft.Data.Sqlite.SqliteConnection("Data Source=:memory:");
+            conn.Open();
+            Dapper.SqlMapper.Execute(conn, "create table ELBELORPpsFaBelege(Mandant int, BelID int, Projekt text, Artikelnummer text, AuspraegungID int, Matchcode text, PlatzID int, Fertigungmenge real, Istmenge real, IstBeendet int, IstEingelastet int);" +
+                "create table abaMdeRueckmeldungen(Mandant int, ReferenzBelID int, Mitarbeiternummer text);" +
+                "insert into ELBELORPpsFaBelege values (1, 7, 'P-1', 'A-1', 0, 'Order', 0, 10, 0, 0, -1);");
+
+            Assert.Equal(7, Assert.Single(FaBelegData.GetFaBelegeZeits(conn, null, 1, "4711", "Ord")).BelId);
+        }
+
         static ArtikelItem Artikel(short modus)
         {
             var art = new ArtikelItem { UserDefinedFields = new UserDefinedFieldsCollection("Artikel") };
