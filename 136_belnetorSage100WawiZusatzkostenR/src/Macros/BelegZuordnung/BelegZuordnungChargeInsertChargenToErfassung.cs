@@ -80,7 +80,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung
 
                 // Filter Keine Daten 'NULL' setzen
 
-                if (string.IsNullOrEmpty(artikelnummer) && auspraegung_id == 0)
+                if (string.IsNullOrEmpty(artikelnummer) || auspraegung_id == 0)
                     auspraegung_id = null;
 
                 // Empty links are removed before inserting, so the insert starts from the
