@@ -329,14 +329,15 @@ namespace Chargenkosten.Tests
             }
         }
 
-        // CHK-06 rule: without statistic accounts every posting of the order fails, all are rolled back and no hand-over row is written.
+        // CHK-06 rule: without statistic accounts every posting of the order fails, all are rolled back, no hand-over row is written
+        // and the macro cancels with the errors.
         [Fact]
         public void FibuUebergabe_WithoutAccounts_PostsNothing()
         {
             var db = NewPpsDatabase();
             using (var man = HostSession.Open(db))
                 man.MainDevice.RealConnection.Execute("DELETE FROM ELBELORMandanten WHERE Eigenschaft IN (250201004, 250201007, 250201038)");
-            Assert.Equal(0, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
+            Assert.Equal(3, Run(db, "macro", "FibuUebergabe", "Buchungsperiode=2026012"));
             using (var man = HostSession.Open(db))
             {
                 Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM ELBELORBuchungserfassung"));
