@@ -172,5 +172,18 @@ namespace Konditionen.Tests
             var rows = ((System.Collections.IEnumerable)get.Invoke(null, new object[] { man, soll, haben, 0, 202612, false })).Cast<object>().ToList();
             Assert.Equal(new[] { "Sachkonto an Sachkonto" }, rows.Select(r => (string)r.GetType().GetProperty("Buchungstext").GetValue(r)));
         }
+
+        // Flags are stored as -1, so the row with OpVzt and carry-forward set comes first.
+        [Fact]
+        public void Buchungsmatrix_FlaggedRowFirst()
+        {
+            var man = KonditionenDatabase.Open(KonditionenDatabase.NewRtdFile());
+            man.MainDevice.Execute("INSERT INTO ELBELORBuchungsmatrix (Mandant, SollKto, SollArt, HabenKto, HabenArt, OpEingabe, OpVzt, Saldovortrag, Summenvortrag, Buchungstext) "
+                                   + "VALUES (1, 'S', 'S', 'S', 'S', 2, 0, 0, 0, 'ohne'), (1, 'S', 'S', 'S', 'S', 2, -1, -1, 0, 'mit')");
+            var get = typeof(Buchungsart).Assembly.GetType("belnetor.Sage100.Konditionen.Pelriro.BuchungsmatrixData").GetMethod("Get", BindingFlags.Public | BindingFlags.Static);
+            var kto = new Konto { Kontonummer = "4400", Art = "S", Preset = "S" };
+            var rows = ((System.Collections.IEnumerable)get.Invoke(null, new object[] { man, kto, kto, 0, 202612, false })).Cast<object>();
+            Assert.Equal(new[] { "mit", "ohne" }, rows.Select(r => (string)r.GetType().GetProperty("Buchungstext").GetValue(r)));
+        }
     }
 }
