@@ -37,5 +37,19 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(new[] { (6001, -1), (6002, 0) }, rows);
             }
         }
+
+        // A variant id without an article number is no filter: both orders of session 5 are added.
+        [Fact]
+        public void PpsSession_InsertVariantWithoutArticle_NoVariantFilter()
+        {
+            belnetor.Shared.Data.Bootstrap.BoostrapDapper();
+            var db = Path.Combine(Path.GetTempPath(), "zk-pps-" + Guid.NewGuid().ToString("N") + ".db");
+            HostSession.CreateDatabase(db, 1, HostSession.DefaultUser);
+            var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
+            HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-seed.sql", "zk-seed.sql", "zk-pps-seed.sql" }.Select(f => Path.Combine(data, f)));
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsInsertFaBelegeToErfassung", "_FilterErfassungsID=5", "_FilterAuspraegungID=3"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(new[] { 6001, 6002 }, man.MainDevice.RealConnection.Query<int>("SELECT BelID FROM abaTmpZusatzkostenBelegZrdngPps WHERE ErfassungsID = 5 ORDER BY BelID"));
+        }
     }
 }
