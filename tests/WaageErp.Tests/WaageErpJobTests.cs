@@ -269,5 +269,21 @@ namespace WaageErp.Tests
                 Assert.Equal(0, rig.Conn.QuerySingle<int>("SELECT COUNT(*) FROM dalnoViaVerpackVStatistic"));
             }
         }
+
+        // A file whose name is only the start of an archived name (Statistik_200 vs Statistik_2001_...) is not yet imported.
+        [Fact]
+        public void Import_prefix_of_archived_name_is_new()
+        {
+            using (var rig = new WaageErpRig())
+            {
+                var archiv = Directory.CreateDirectory(Path.Combine(rig.Transfer, "Archiv")).FullName;
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "ftp", "Statistik_2001.xml"), Path.Combine(rig.Transfer, "Statistik_200.xml"));
+                File.WriteAllText(Path.Combine(archiv, "Statistik_2001_20261218010101.xml"), "");
+                var manager = new VerpackVManager(rig.Man, "xml");
+                manager.AddPath(rig.Transfer);
+                manager.Import();
+                Assert.DoesNotContain("bereits importiert", manager.Errors.GetDescriptionSummary());
+            }
+        }
     }
 }
