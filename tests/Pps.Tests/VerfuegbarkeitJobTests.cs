@@ -154,6 +154,21 @@ namespace Pps.Tests
             }
         }
 
+        // The dialog's "next line" moves the selection from line 9 to line 10 (not found by text comparison of numbers).
+        [Fact]
+        public void DialogVerfuegbarkeitNextSelectedPosition_From9To10()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(DialogSeeds)))
+            {
+                var beleg = new Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(1));
+                beleg.Positionen[0].Positionsnummer = "9";
+                beleg.Positionen[1].Positionsnummer = "10";
+                ServiceCall(man, beleg, "DialogVerfuegbarkeitNextSelectedPosition");
+                Assert.Equal(-1, beleg.Positionen[1].Bag.ShortValues["IsSelected"]);
+            }
+        }
+
         // VERF-06: changing the fixed date (FunctionCallParameter3 "Fixtermin:=…") sets the document's USER_Fixtermin.
         [Fact]
         public void FixterminAendern_SetsFixtermin()
