@@ -169,7 +169,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                 }
 
             // Timestamp is a byte array, so its contents are compared byte by byte.
-            if (!ignoreTimestamp) equals = equals && (Timestamp == null ? other.Timestamp == null : other.Timestamp != null && Timestamp.SequenceEqual(other.Timestamp));
+            if (!ignoreTimestamp) equals = equals && System.Collections.StructuralComparisons.StructuralEqualityComparer.Equals(Timestamp, other.Timestamp);
 
             // Userdefinierte Felder
             if (equals && SupportsUserFields)
@@ -239,7 +239,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
                 hashCode = (hashCode * 397) ^ (ToleranzAbsolutMin != null ? ToleranzAbsolutMin.GetHashCode() : 0);
 
                 hashCode = (hashCode * 397) ^ (ToleranzAbsolutMax != null ? ToleranzAbsolutMax.GetHashCode() : 0);
-                hashCode = (hashCode * 397) ^ (Timestamp != null ? Timestamp.Aggregate(0, (h, b) => unchecked((h * 397) ^ b)) : 0);
+                hashCode = (hashCode * 397) ^ (Timestamp != null ? System.Collections.StructuralComparisons.StructuralEqualityComparer.GetHashCode(Timestamp) : 0);
             }
             return hashCode;
         }

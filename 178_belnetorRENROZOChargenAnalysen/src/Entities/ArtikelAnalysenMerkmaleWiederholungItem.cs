@@ -1,5 +1,4 @@
 using System;
-using System.Linq;
 
 namespace belnetor.RENROZO.ChargenAnalysen.Entities
 {
@@ -62,8 +61,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
             if (!result) return false;
 
             //not key
-            if (!ignoreTimestamp) result = ReferenceEquals(Timestamp, other.Timestamp) ||
-                (Timestamp != null && other.Timestamp != null && Timestamp.SequenceEqual(other.Timestamp));
+            if (!ignoreTimestamp) result = System.Collections.StructuralComparisons.StructuralEqualityComparer.Equals(Timestamp, other.Timestamp);
             if (!result) return false;
 
             return result;
@@ -90,7 +88,7 @@ namespace belnetor.RENROZO.ChargenAnalysen.Entities
             result = (result * 397) ^ AuspraegungID;
             result = (result * 397) ^ MerkmalID;
             result = (result * 397) ^ (WiederholungsTyp != null ? WiederholungsTyp.GetHashCode() : 0);
-            result = (result * 397) ^ (Timestamp != null ? Timestamp.Aggregate(0, (h, b) => (h * 397) ^ b) : 0);
+            result = (result * 397) ^ (Timestamp != null ? System.Collections.StructuralComparisons.StructuralEqualityComparer.GetHashCode(Timestamp) : 0);
             return result;
         }
         #endregion
