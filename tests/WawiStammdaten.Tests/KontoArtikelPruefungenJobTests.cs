@@ -7,7 +7,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using RenlarexHost;
 using Xunit;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     /// <summary>EKL-02, the checks of a customer-article rule on entry (059's macros): duplicates of an unlimited rule and the
     /// rights of a mode, read from the user's database roles.</summary>
@@ -24,7 +24,7 @@ namespace Wawi3.Tests
         [Fact]
         public void KontoArtikelCheckDuplicates_UnbefristeteRegelDoppelt()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl.sql")))
             {
                 var res = new KontoArtikelCheckDuplicates().Run(man, Regel("A-100", "1"), out var cancel, out var message);
                 Assert.False(cancel, message);
@@ -37,9 +37,9 @@ namespace Wawi3.Tests
         [Fact]
         public void KontoArtikelCheckBerechtigungen_NachDatenbankrolle()
         {
-            var file = Wawi3Database.NewFile("ekl.sql");
-            HostSession.Seed(file, new[] { Wawi3Database.Data("ekl-02.sql") });
-            using (var man = Wawi3Database.Open(file))
+            var file = WawiStammdatenDatabase.NewFile("ekl.sql");
+            HostSession.Seed(file, new[] { WawiStammdatenDatabase.Data("ekl-02.sql") });
+            using (var man = WawiStammdatenDatabase.Open(file))
             {
                 new KontoArtikelCheckBerechtigungen().Run(man, Regel("A-200", "3"), out var cancel, out var message);
                 Assert.False(cancel, message);

@@ -6,10 +6,10 @@ using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
-namespace Wawi2.Tests
+namespace WawiBelege.Tests
 {
     /// <summary>A company database with the schema, one seed of this area, copied for each test.</summary>
-    public static class Wawi2Database
+    public static class WawiBelegeDatabase
     {
         private static readonly System.Collections.Generic.Dictionary<string, string> Templates = new System.Collections.Generic.Dictionary<string, string>();
 

@@ -13,7 +13,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using Xunit;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
-namespace Wawi2.Tests
+namespace WawiBelege.Tests
 {
     public class BelegsteuerungJobTests
     {
@@ -31,9 +31,9 @@ namespace Wawi2.Tests
         [Fact]
         public void BelegNachUebernehmen_CarriesDeliveryDateAndCurrency()
         {
-            var file = Wawi2Database.NewFile("belegsteuerung.sql");
-            Assert.Equal(0, Wawi2Database.Run(file, Plugins, "garritix", "Beleg_nach_Übernehmen+VKBelegSave", "BelID=2"));
-            using (var man = Wawi2Database.Open(file))
+            var file = WawiBelegeDatabase.NewFile("belegsteuerung.sql");
+            Assert.Equal(0, WawiBelegeDatabase.Run(file, Plugins, "garritix", "Beleg_nach_Übernehmen+VKBelegSave", "BelID=2"));
+            using (var man = WawiBelegeDatabase.Open(file))
             {
                 var row = man.MainDevice.QueryFirstOrDefault<dynamic>("select WKz, Liefertermin from ELBELORVKBelege where Mandant = 1 and BelID = 2");
                 Assert.Equal("USD", (string)row.WKz);
@@ -46,7 +46,7 @@ namespace Wawi2.Tests
         [Fact]
         public void Uebernahme_FollowsTheDocumentTypeSwitches()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegsteuerung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("belegsteuerung.sql")))
             {
                 var handler = new GarritixHandler();
                 var lieferschein = Load(man, Erfassungsart.Verkauf, 2);
@@ -67,7 +67,7 @@ namespace Wawi2.Tests
         [Fact]
         public void Zubehoer_AddsAutomaticAccessory()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegsteuerung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("belegsteuerung.sql")))
             {
                 var handler = new GarritixHandler();
                 var bestellung = Load(man, Erfassungsart.Einkauf, 1);
@@ -93,7 +93,7 @@ namespace Wawi2.Tests
         [Fact]
         public void Handelsstueckliste_FormThenDocument()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegsteuerung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("belegsteuerung.sql")))
             {
                 var handler = new GarritixHandler();
                 var auftrag = Load(man, Erfassungsart.Verkauf, 1);
@@ -119,7 +119,7 @@ namespace Wawi2.Tests
         [Fact]
         public void PelriroUebergabe_PostsAtMonthEnd()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegsteuerung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("belegsteuerung.sql")))
             {
                 var handler = new GarritixHandler();
                 var beleg = Load(man, Erfassungsart.Verkauf, 2);
@@ -139,7 +139,7 @@ namespace Wawi2.Tests
         [Fact]
         public void Licence_CheckAnswersEditRefused()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegsteuerung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("belegsteuerung.sql")))
             {
                 Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseIsValid"));
                 Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseEdit"));
@@ -154,7 +154,7 @@ namespace Wawi2.Tests
         [Fact]
         public void BelegCreator_OneDocumentPerReferenz()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("belegcreator.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("belegcreator.sql")))
             {
                 var catalog = new TaskHandlerCatalog();
                 catalog.Add(typeof(belnetor.Sage100.Belegsteuerung.GeplanteAufgaben.BelegCreator).Assembly);

@@ -6,10 +6,10 @@ using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     /// <summary>A company database with the schema, the document seed of 030 and one seed of this area, copied for each test.</summary>
-    public static class Wawi3Database
+    public static class WawiStammdatenDatabase
     {
         private static readonly System.Collections.Generic.Dictionary<string, string> Templates = new System.Collections.Generic.Dictionary<string, string>();
 

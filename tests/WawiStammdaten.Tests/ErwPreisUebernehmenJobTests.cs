@@ -2,7 +2,7 @@ using System;
 using System.IO;
 using Xunit;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     public class ErwPreisUebernehmenJobTests
     {
@@ -14,7 +14,7 @@ namespace Wawi3.Tests
             Console.SetOut(sw);
             try
             {
-                Assert.Equal(0, Wawi3Database.Run(Wawi3Database.NewFile("ekl-07.sql"), new[] { "belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung.GARRITIX.dll" },
+                Assert.Equal(0, WawiStammdatenDatabase.Run(WawiStammdatenDatabase.NewFile("ekl-07.sql"), new[] { "belnetor.Sage100.Wawi.ErwKundLiefPflege.ErwPreiserfassung.GARRITIX.dll" },
                     "garritix", "BelegpositionProxyAfterServiceCallPosPreisneuberechnung", "BelID=1", "ServiceCall=" + serviceCall));
             }
             finally { Console.SetOut(old); }

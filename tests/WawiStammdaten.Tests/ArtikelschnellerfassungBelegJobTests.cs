@@ -8,12 +8,12 @@ using Renlarex.Shared.RealTimeData.Common;
 using Xunit;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     /// <summary>The quick article entry's document side (139) and its licence (047) on data/ase-03.sql.</summary>
     public class ArtikelschnellerfassungBelegJobTests
     {
-        private static string NewFile() => Wawi3Database.NewFile("ase-03.sql");
+        private static string NewFile() => WawiStammdatenDatabase.NewFile("ase-03.sql");
 
         // ASE-03: the service calls of the create-document points take the rows of session 7 with an entered quantity
         // (12 of row 1, not row 2) into the document: into the loaded document 1 (Belegerfassung), and into a new order
@@ -21,7 +21,7 @@ namespace Wawi3.Tests
         [Fact]
         public void CreateBeleg_FromHistorie()
         {
-            using (var man = Wawi3Database.Open(NewFile()))
+            using (var man = WawiStammdatenDatabase.Open(NewFile()))
             {
                 var handler = new belnetor.Sage100.Wawi.Artikelschnellerfassung.GARRITIX.GarritixHandler();
                 var beleg = new Beleg(man, Erfassungsart.Verkauf);
@@ -51,7 +51,7 @@ namespace Wawi3.Tests
         [Fact]
         public void HistorieDataService_GetItemAndSave()
         {
-            using (var man = Wawi3Database.Open(NewFile()))
+            using (var man = WawiStammdatenDatabase.Open(NewFile()))
             {
                 var ds = new belnetor.Sage100.Wawi.Artikelschnellerfassung.RealTimeData.DataService.HistorieDataService();
                 ds.Initialize(man);
@@ -76,7 +76,7 @@ namespace Wawi3.Tests
         [Fact]
         public void Licence_EditRefused()
         {
-            using (var man = Wawi3Database.Open(NewFile()))
+            using (var man = WawiStammdatenDatabase.Open(NewFile()))
             {
                 Assert.Equal(string.Empty, new belnetor.Sage100.Wawi.Artikelschnellerfassung.RealTimeData.AppLibraryCalls.AppLibrarySecurity().Run(man, "SecurityLicenseEdit"));
                 var errors = new ApplicationStateInfo();

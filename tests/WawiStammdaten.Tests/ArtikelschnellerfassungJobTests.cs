@@ -3,7 +3,7 @@ using belnetor.Artikelschnellerfassung.abaEnum;
 using belnetor.Sage100.Wawi.Artikelschnellerfassung.BusinessLogic;
 using Xunit;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     /// <summary>The quick article entry (046) on the seed's December documents of customer D100 (data/ase.sql).</summary>
     public class ArtikelschnellerfassungJobTests
@@ -14,7 +14,7 @@ namespace Wawi3.Tests
         [Fact]
         public void Historie_PrepareLoadAndEnterQuantity()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ase.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ase.sql")))
             {
                 var manager = new HistorieManager(man, 7, HistorieModus.InEK);
                 Assert.True(manager.Validate("VVB"));
@@ -34,7 +34,7 @@ namespace Wawi3.Tests
         [Fact]
         public void HistorieDataService_GetItem_PreparesTheKeysSession()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ase.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ase.sql")))
             {
                 var ds = new belnetor.Sage100.Wawi.Artikelschnellerfassung.RealTimeData.DataService.HistorieDataService();
                 ds.Initialize(man);

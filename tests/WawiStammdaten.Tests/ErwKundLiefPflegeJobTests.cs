@@ -15,7 +15,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using Xunit;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     public class ErwKundLiefPflegeJobTests
     {
@@ -26,10 +26,10 @@ namespace Wawi3.Tests
         [Fact]
         public void BelegVorDemSpeichern_BlockedArticleVetoesSave()
         {
-            var file = Wawi3Database.NewFile("ekl.sql");
-            Wawi3Database.Run(file, Plugins, "garritix", "BelegVorDemSpeichern", "BelID=1");
-            Wawi3Database.Run(file, Plugins, "garritix", "BelegVorDemSpeichern", "BelID=1", "Erfassungsart=EK");
-            using (var man = Wawi3Database.Open(file))
+            var file = WawiStammdatenDatabase.NewFile("ekl.sql");
+            WawiStammdatenDatabase.Run(file, Plugins, "garritix", "BelegVorDemSpeichern", "BelID=1");
+            WawiStammdatenDatabase.Run(file, Plugins, "garritix", "BelegVorDemSpeichern", "BelID=1", "Erfassungsart=EK");
+            using (var man = WawiStammdatenDatabase.Open(file))
             {
                 var rows = man.MainDevice.Query<(int Erfassungsart, string Positionsnummer, string KontoArtikelIdText)>(
                     "select Erfassungsart, Positionsnummer, KontoArtikelIdText from abaTmpBelegeKontoArtikel").ToList();
@@ -50,7 +50,7 @@ namespace Wawi3.Tests
         [Fact]
         public void KontoArtikelValidateKonto_AccountGroup()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl.sql")))
             {
                 man.MainDevice.Execute("update ELBELORKontokorrent set Gruppe = 'EU' where Kto = 'D100'");
                 string Check(string gruppe)
@@ -67,11 +67,11 @@ namespace Wawi3.Tests
         [Fact]
         public void PositionKontoArtikelInfo_ListsRules()
         {
-            var file = Wawi3Database.NewFile("ekl.sql");
+            var file = WawiStammdatenDatabase.NewFile("ekl.sql");
             var output = new System.IO.StringWriter();
             var stdout = System.Console.Out;
             System.Console.SetOut(output);
-            try { Assert.Equal(0, Wawi3Database.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.dll" }, "process", "PositionKontoArtikelInfo")); }
+            try { Assert.Equal(0, WawiStammdatenDatabase.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.dll" }, "process", "PositionKontoArtikelInfo")); }
             finally { System.Console.SetOut(stdout); }
             Assert.Contains("process PositionKontoArtikelInfo: 1 row(s)", output.ToString());
             Assert.Contains("Kto=D100, KtoMatchcode=Kunde Berger", output.ToString());
@@ -82,7 +82,7 @@ namespace Wawi3.Tests
         [Fact]
         public void AutomatischeTexte_AccountTextBlockInFooter()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl.sql")))
             {
                 var handler = new GarritixHandler();
                 var auftrag = new Beleg(man, Erfassungsart.Verkauf);
@@ -102,7 +102,7 @@ namespace Wawi3.Tests
         [Fact]
         public void ServiceCall_SetsSupplierOrderUnit()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl.sql")))
             {
                 var bestellung = new Beleg(man, Erfassungsart.Einkauf);
                 bestellung.Load(1);
@@ -131,7 +131,7 @@ namespace Wawi3.Tests
         [Fact]
         public void Licence_CheckAnswersEditRefused()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl.sql")))
             {
                 Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseIsValid"));
                 Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseEdit"));
@@ -147,11 +147,11 @@ namespace Wawi3.Tests
         [Fact]
         public void Gelangensbestaetigung_InvoiceNetOfCreditNote()
         {
-            var file = Wawi3Database.NewFile("ekl-05.sql");
+            var file = WawiStammdatenDatabase.NewFile("ekl-05.sql");
             var rtd = new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.dll" };
             string[] Macro(int modus) => new[] { "macro", "GelangensbestaetigungMacro", "_Id=0", "_Kunde=D100", "_DatumVon=2026-12-01", "_DatumBis=2026-12-31", "_MitChargen=true", "_MitSeriennummern=false", "_Modus=" + modus };
-            Assert.Equal(0, Wawi3Database.Run(file, rtd, Macro(0)));
-            using (var man = Wawi3Database.Open(file))
+            Assert.Equal(0, WawiStammdatenDatabase.Run(file, rtd, Macro(0)));
+            using (var man = WawiStammdatenDatabase.Open(file))
             {
                 var pos = man.MainDevice.RealConnection.QuerySingle("SELECT RechnungBelegnummer, LieferscheinBelegnummer, Menge, RechnungBetrag FROM abaGelangensbestaetigungPositionen");
                 Assert.Equal(8001L, (long)pos.RechnungBelegnummer);
@@ -159,8 +159,8 @@ namespace Wawi3.Tests
                 Assert.Equal(30m, Convert.ToDecimal(pos.Menge));
                 Assert.Equal(15m, Convert.ToDecimal(pos.RechnungBetrag));
             }
-            Assert.Equal(3, Wawi3Database.Run(file, rtd, Macro(1)));
-            using (var man = Wawi3Database.Open(file))
+            Assert.Equal(3, WawiStammdatenDatabase.Run(file, rtd, Macro(1)));
+            using (var man = WawiStammdatenDatabase.Open(file))
                 Assert.Equal(1, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaGelangensbestaetigung"));
         }
     }

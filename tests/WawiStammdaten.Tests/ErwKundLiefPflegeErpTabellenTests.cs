@@ -3,15 +3,15 @@ using Dapper;
 using RenlarexHost;
 using Xunit;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     /// <summary>EKL jobs on the ERP's serial numbers of sales positions and the placeholders of text blocks.</summary>
     public class ErwKundLiefPflegeErpTabellenTests
     {
         private static string NewFile(string seed, string extra)
         {
-            var file = Wawi3Database.NewFile(seed);
-            HostSession.Seed(file, new[] { Wawi3Database.Data(extra) });
+            var file = WawiStammdatenDatabase.NewFile(seed);
+            HostSession.Seed(file, new[] { WawiStammdatenDatabase.Data(extra) });
             return file;
         }
 
@@ -22,9 +22,9 @@ namespace Wawi3.Tests
         {
             var file = NewFile("ekl-05.sql", "ekl-05-seriennummern.sql");
             var rtd = new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.RealTimeData.dll" };
-            Assert.Equal(0, Wawi3Database.Run(file, rtd, "macro", "GelangensbestaetigungMacro", "_Id=0", "_Kunde=D100", "_DatumVon=2026-12-01",
+            Assert.Equal(0, WawiStammdatenDatabase.Run(file, rtd, "macro", "GelangensbestaetigungMacro", "_Id=0", "_Kunde=D100", "_DatumVon=2026-12-01",
                 "_DatumBis=2026-12-31", "_MitChargen=true", "_MitSeriennummern=true", "_Modus=0"));
-            using (var man = Wawi3Database.Open(file))
+            using (var man = WawiStammdatenDatabase.Open(file))
                 Assert.Equal("SN-4711,SN-4712", man.MainDevice.RealConnection.QuerySingle<string>("SELECT Seriennummern FROM abaGelangensbestaetigungPositionen"));
         }
 
@@ -34,8 +34,8 @@ namespace Wawi3.Tests
         public void BelegVorDemSpeichern_MailMitPlatzhaltern()
         {
             var file = NewFile("ekl.sql", "ekl-01-mail.sql");
-            Wawi3Database.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.GARRITIX.dll" }, "garritix", "BelegVorDemSpeichern", "BelID=1");
-            using (var man = Wawi3Database.Open(file))
+            WawiStammdatenDatabase.Run(file, new[] { "belnetor.Sage100.Integration.dll", "belnetor.Sage100.Wawi.ErwKundLiefPflege.GARRITIX.dll" }, "garritix", "BelegVorDemSpeichern", "BelID=1");
+            using (var man = WawiStammdatenDatabase.Open(file))
             {
                 var mail = man.MainDevice.RealConnection.QuerySingle("SELECT MailTo, MailSubject, MailBody FROM abaMailVersand");
                 Assert.Equal("einkauf@example.org", (string)mail.MailTo);

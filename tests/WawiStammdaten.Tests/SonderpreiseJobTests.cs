@@ -9,7 +9,7 @@ using Renlarex.OfficeLine.Wawi.Tools;
 using Xunit;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     public class SonderpreiseJobTests
     {
@@ -20,7 +20,7 @@ namespace Wawi3.Tests
         [Fact]
         public void RefreshArtikelpreis_TakesSpecialPriceAndDiscount()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl-07.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl-07.sql")))
             {
                 var beleg = new Beleg(man, Erfassungsart.Verkauf);
                 beleg.Load(1);
@@ -37,7 +37,7 @@ namespace Wawi3.Tests
         [Fact]
         public void UebernahmePreislisteInSonderrabatte_TwiceKeepsOneRowUnderTheList()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("ekl-07.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl-07.sql")))
             {
                 man.MainDevice.Execute("DELETE FROM abaErwPreiserfassungSonderrabatte");
                 man.MainDevice.Execute("INSERT INTO ELBELORRabattlisten (Mandant, ID, Bezeichnung, GueltigVon, GueltigBis) VALUES (1, 5, 'Aktion', '2027-01-04', '2027-01-31')");

@@ -13,7 +13,7 @@ using Renlarex.Shared.RealTimeData.Common;
 using Xunit;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
-namespace Wawi3.Tests
+namespace WawiStammdaten.Tests
 {
     public class SteuerfaelleJobTests
     {
@@ -31,9 +31,9 @@ namespace Wawi3.Tests
         [Fact]
         public void BelegSetKontoPost_SetsTaxationAndTaxCodes()
         {
-            var file = Wawi3Database.NewFile("steuerfaelle.sql");
-            Assert.Equal(0, Wawi3Database.Run(file, Plugins, "garritix", "BelegSetKontoPost+VKBelegSave", "BelID=1"));
-            using (var man = Wawi3Database.Open(file))
+            var file = WawiStammdatenDatabase.NewFile("steuerfaelle.sql");
+            Assert.Equal(0, WawiStammdatenDatabase.Run(file, Plugins, "garritix", "BelegSetKontoPost+VKBelegSave", "BelID=1"));
+            using (var man = WawiStammdatenDatabase.Open(file))
             {
                 Assert.Equal(2, man.MainDevice.QueryFirstOrDefault<int>("select Besteuerung from ELBELORVKBelege where BelID = 1"));
                 Assert.Equal(new[] { 2, 2 }, man.MainDevice.Query<int>("select Steuercode from ELBELORVKBelegePositionen where BelID = 1 order by BelPosID").ToArray());
@@ -45,7 +45,7 @@ namespace Wawi3.Tests
         [Fact]
         public void BelegSpeichernVor_FormCodesAndMissingOriginKeepCodes()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("steuerfaelle.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("steuerfaelle.sql")))
             {
                 var handler = new GarritixHandler();
                 var beleg = Auftrag(man);
@@ -70,7 +70,7 @@ namespace Wawi3.Tests
         [Fact]
         public void Belegdruck_TaxFreeTextOnceInFooter()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("steuerfaelle.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("steuerfaelle.sql")))
             {
                 var handler = new GarritixHandler();
                 var beleg = Auftrag(man);
@@ -90,7 +90,7 @@ namespace Wawi3.Tests
         [Fact]
         public void SteuercodeMacros_PrepareAndValidate()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("steuerfaelle.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("steuerfaelle.sql")))
             {
                 NamedParameters Prepare(string rechnungsempfaenger) => new SteuerfaelleSteuercodePrepare().Run(man, new NamedParameters
                 {
@@ -122,7 +122,7 @@ namespace Wawi3.Tests
         [Fact]
         public void Licence_IsRefused()
         {
-            using (var man = Wawi3Database.Open(Wawi3Database.NewFile("steuerfaelle.sql")))
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("steuerfaelle.sql")))
             {
                 Assert.Equal(string.Empty, new AppLibrarySecurity().Run(man, "SecurityLicenseEdit"));
                 var errors = new ApplicationStateInfo();

@@ -5,7 +5,7 @@ using Renlarex.OfficeLine.Shared;
 using Renlarex.Shared.RealTimeData.Common;
 using Xunit;
 
-namespace Wawi2.Tests
+namespace WawiBelege.Tests
 {
     public class VerleihungJobTests
     {
@@ -22,10 +22,10 @@ namespace Wawi2.Tests
         [Fact]
         public void ValidateBelegart_RentalTypeAndArticleOpen()
         {
-            var file = Wawi2Database.NewFile("verleihung.sql");
-            Assert.Equal(0, Wawi2Database.Run(file, new[] { "belnetor.Sage100.Wawi.Verleihung.RealTimeData.dll" }, "macro", "ValidateBelegartVerleihung",
+            var file = WawiBelegeDatabase.NewFile("verleihung.sql");
+            Assert.Equal(0, WawiBelegeDatabase.Run(file, new[] { "belnetor.Sage100.Wawi.Verleihung.RealTimeData.dll" }, "macro", "ValidateBelegartVerleihung",
                 "_Kennzeichen=VVM", "_Erfassungsart=4000", "_IstManuell=0", "_ValidateOpen=0", "_Artikelnummer=PAL-1"));
-            using (var man = Wawi2Database.Open(file))
+            using (var man = WawiBelegeDatabase.Open(file))
             {
                 Assert.True(Open(Validate(man, out var cancel, out _, "_Kennzeichen", "VVM", "_Erfassungsart", "4000", "_IstManuell", "0", "_ValidateOpen", "0", "_Artikelnummer", "PAL-1")));
                 Assert.False(cancel);
@@ -37,7 +37,7 @@ namespace Wawi2.Tests
         [Fact]
         public void ValidateBelegart_Rules()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("verleihung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("verleihung.sql")))
             {
                 Assert.False(Open(Validate(man, out _, out _, "_Kennzeichen", "VVL", "_Erfassungsart", "4000", "_IstManuell", "0", "_ValidateOpen", "0", "_Artikelnummer", "PAL-1")));
                 Assert.False(Open(Validate(man, out _, out _, "_Kennzeichen", "VVM", "_Erfassungsart", "4000", "_IstManuell", "0", "_ValidateOpen", "0", "_Artikelnummer", "A-100")));
@@ -57,7 +57,7 @@ namespace Wawi2.Tests
         [Fact]
         public void Licence_CheckAnswersEditRefused()
         {
-            using (var man = Wawi2Database.Open(Wawi2Database.NewFile("verleihung.sql")))
+            using (var man = WawiBelegeDatabase.Open(WawiBelegeDatabase.NewFile("verleihung.sql")))
             {
                 Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseIsValid"));
                 Assert.Equal(string.Empty, new AppLibraryCallSecurity().Run(man, "SecurityLicenseEdit"));

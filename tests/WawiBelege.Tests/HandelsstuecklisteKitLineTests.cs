@@ -9,7 +9,7 @@ using RenlarexHost;
 using Xunit;
 using L = Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.GarritixListId;
 
-namespace Wawi2.Tests
+namespace WawiBelege.Tests
 {
     public class HandelsstuecklisteKitLineTests
     {
@@ -18,9 +18,9 @@ namespace Wawi2.Tests
         [Fact]
         public void KitForm_ShowsPartNameUnitAndPrices()
         {
-            var file = Wawi2Database.NewFile("belegsteuerung.sql");
-            HostSession.Seed(file, new[] { Wawi2Database.Data("bst-03-kitline.sql") });
-            using (var man = Wawi2Database.Open(file))
+            var file = WawiBelegeDatabase.NewFile("belegsteuerung.sql");
+            HostSession.Seed(file, new[] { WawiBelegeDatabase.Data("bst-03-kitline.sql") });
+            using (var man = WawiBelegeDatabase.Open(file))
             {
                 var auftrag = new Beleg(man, Erfassungsart.Verkauf);
                 Assert.True(auftrag.Load(1));
