@@ -10,7 +10,7 @@ namespace belnetor.Mde.Next.Views
         /// name and an auto column for the stock figure, with a 1-unit divider below. Returns the
         /// ViewCell as object, so callers must cast it.
         /// </summary>
-#if OTHER_VERSION // other version of LoadDataTemplate (built: BelegPositiondetailsPage.7)
+#if OTHER_VERSION // other version of LoadDataTemplate (built: BelegPositiondetailsPage.SeriennummerCell)
         static object LoadDataTemplate()
         {
             var iconLagerbestand = new Label

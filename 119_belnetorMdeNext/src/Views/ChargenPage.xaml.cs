@@ -11,7 +11,7 @@ namespace belnetor.Mde.Next.Views {
         #region Constructor
         public ChargenPage(ChargeBestandViewModel vm) {
             InitializeComponent();
-            // the group header cell of piece .3
+            // the group header cell of ChargenPage.GroupHeader
             list.GroupHeaderTemplate = new DataTemplate(new fu { root = this }.LoadDataTemplate);
             BindingContext = vm;
         }

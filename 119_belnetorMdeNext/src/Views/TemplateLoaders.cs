@@ -138,7 +138,7 @@ namespace belnetor.Mde.Next.Views
     public partial class BelegPositiondetailsPage
     {
         // The stock loaders the tabs call, joined to the pieces that load the stock and take off
-        // the reservations (BelegPositiondetailsPage.3).
+        // the reservations (BelegPositiondetailsPage.BestandReservierung).
         private Task InitArtikelBestandData() => SubstructReservierungArtikelBestandAsync();
         private Task InitChargenBestandData() => SubstructReservierungChargenBestandAsync();
         private Task InitSerienNrBestand() => SubstructReservierungSeriennummernBestandAsync();
