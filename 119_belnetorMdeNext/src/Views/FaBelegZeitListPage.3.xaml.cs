@@ -1,9 +1,0 @@
-using Xamarin.Forms;
-using Xamarin.Forms.Xaml;
-
-namespace belnetor.Mde.Next.Views
-{
-	public partial class FaBelegZeitListPage : ContentPage
-	{
-	}
-}
