@@ -557,7 +557,7 @@ namespace belnetor.Mde.Next.ViewModels
                 await SuggestNextPosition(new SuggestPositionBehavior { LagerplatzIdStartPoint = mdePos.LagerPlatzID, MultiPosVorschlag = 0 });
         }
 
-#if OTHER_VERSION // other version of the article step (MhdAblaufdatum, MengeF, KollektionsKZ, Rostfilmzeit, ChargenAbloesenPositionen exist nowhere); built: Validate in PositionErfassungViewModel.13.cs
+#if OTHER_VERSION // other version of the article step (MhdAblaufdatum, MengeF, KollektionsKZ, Rostfilmzeit, ChargenAbloesenPositionen exist nowhere); built: Validate in PositionErfassungViewModel.ArtikelValidation.cs
         public async Task<bool> SetArtikel(ArtikelItem artItem, ArtikelVariantenItem artVariantItem, LagerplaetzeItem lagerPlatzItem)
         {
             // Pending batch replacements are consumed one per article. The first entry overrides

@@ -219,7 +219,7 @@ namespace belnetor.Mde.Next.ViewModels
 		/// <summary>  Suggests the next position. Wird von aussen aufgerufen oder vom buildevormehover. </summary>
 		/// <param name="suggestPositionBehavior"> The suggest position behavior. </param>
 		/// <param name="forcePositionInit">    The force carried positions. </param>
-#if OTHER_VERSION // other version of SuggestNextPosition (built: PositionErfassungViewModel.14.cs)
+#if OTHER_VERSION // other version of SuggestNextPosition (built: PositionErfassungViewModel.SuggestPosition.cs)
 		public async Task SuggestNextPosition(SuggestPositionBehavior suggestPositionBehavior, bool forcePositionInit = false)
 		{
 			var result = await MdeBuilder.OnNewPositionSuggestionRequest(new MdeBelegartenEventRequest() { SuggestPositionBehavior = suggestPositionBehavior, ForcedPositionInit = forcePositionInit });

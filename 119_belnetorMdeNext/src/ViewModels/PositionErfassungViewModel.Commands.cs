@@ -14,7 +14,7 @@ namespace belnetor.Mde.Next.ViewModels
     }
 
     /// <summary>
-    /// The command objects the constructor (piece .2) builds, joined to the capture view model's
+    /// The command objects the constructor (.Constructor.cs) builds, joined to the capture view model's
     /// own steps that do the work under other names (ShowMdeBelegKopfInfo, ShowPositions,
     /// ShowPositionInfo, HandleImages, the builder's DeletePosition).
     /// </summary>

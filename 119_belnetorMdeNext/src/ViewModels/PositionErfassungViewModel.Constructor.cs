@@ -676,7 +676,7 @@ namespace belnetor.Mde.Next.ViewModels
             }
         }
 
-#if OTHER_VERSION // other version of the save (MdeBeleg.SaveMode, MdeBelegeStack, CloseMode, KennzeichnungLadeEinheiten exist nowhere); built: SaveAllPositionsAsync in PositionErfassungViewModel.12.cs
+#if OTHER_VERSION // other version of the save (MdeBeleg.SaveMode, MdeBelegeStack, CloseMode, KennzeichnungLadeEinheiten exist nowhere); built: SaveAllPositionsAsync in PositionErfassungViewModel.Save.cs
         private async Task SaveBeleg(BelegSaveMode belegSaveMode)
         {
             if (!this.SeriennummerEntryVisible)
@@ -835,7 +835,7 @@ namespace belnetor.Mde.Next.ViewModels
             return await MdeBuilder.GetVorschlagSollPositionLagerplatzId(title2);
         }
 
-#if OTHER_VERSION // other version of SuggestNextPosition (built: PositionErfassungViewModel.14.cs)
+#if OTHER_VERSION // other version of SuggestNextPosition (built: PositionErfassungViewModel.SuggestPosition.cs)
         public async Task SuggestNextPosition(SuggestPositionBehavior suggestPositionBehavior, bool forcePositionInit = false)
         {
             var posnsFlat = MdeBuilder.MdeBeleg.PositionenFlattern();

@@ -1,7 +1,7 @@
 using belnetor.Mde.Next.Controls;
 using Xamarin.Forms;
 
-// The named elements of the pages whose InitializeComponent is built in code (their *.2.xaml.cs
+// The named elements of the pages whose InitializeComponent is built in code (their *.Layout.xaml.cs
 // piece): what the XAML generator declares for a page written in XAML.
 namespace belnetor.Mde.Next.Views
 {

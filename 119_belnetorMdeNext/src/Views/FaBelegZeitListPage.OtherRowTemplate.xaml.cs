@@ -10,7 +10,7 @@ namespace belnetor.Mde.Next.Views {
         /// Builds one list row; returns object so it can serve as the factory of a DataTemplate,
         /// and each call yields a fresh ViewCell with its own labels.
         /// </summary>
-#if OTHER_VERSION // other version of LoadDataTemplate (built: FaBelegZeitListPage.4)
+#if OTHER_VERSION // other version of LoadDataTemplate (built: FaBelegZeitListPage.RowTemplate)
         private object LoadDataTemplate() {
             var belIdLabel = new Label {
                 FontSize = 18d,
