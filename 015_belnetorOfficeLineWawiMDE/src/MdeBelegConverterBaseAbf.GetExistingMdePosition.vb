@@ -1,5 +1,5 @@
 ' The search for an MDE position that a document position or parts-list entry joins when the kind merges target
-' positions (MdeBelegConverterBaseAbf.6 calls it, MdeBelegConverterVersandVk overrides it): the first position whose
+' positions (MdeBelegConverterBaseAbf.MdePositionen calls it, MdeBelegConverterVersandVk overrides it): the first position whose
 ' criteria, as the release settings of the kind switch them on, all match - the same rules as GetExistingMdePos for
 ' resource lines.
 Imports belnetor.OfficeLine.Integration
