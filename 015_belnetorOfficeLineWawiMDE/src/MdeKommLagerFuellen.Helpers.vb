@@ -32,7 +32,7 @@ Partial Public Class MdeKommLagerFuellen
     Public Enum MdeKommLagerCalcMode
         MdeKommLagerCalcModeBedarf = 0
         MdeKommLagerCalcModeBestand = 1
-        ' name of MdeKommLagerFuellen.4: the quantity according to demand
+        ' name of MdeKommLagerFuellen.Lagerbestand: the quantity according to demand
         MdeKommLagerCalcModeMengeLaut = MdeKommLagerCalcModeBedarf
     End Enum
 
