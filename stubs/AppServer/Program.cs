@@ -7,7 +7,7 @@
 // Usage: AppServer [--connection Name=file.db] [--mandant n] [--user u] [--seconds n] plugin.dll...
 // It runs until Enter (or SIGTERM), or for n seconds.
 // Under Mono it also raises SerialPort.DataReceived of the registered components' ports, which the .NET Framework
-// raises from each port's event thread and Mono 6.8 never does (mono/mono#14118).
+// raises from each port's event thread and Mono 6.8 never does.
 using System;
 using System.Collections;
 using System.Collections.Generic;

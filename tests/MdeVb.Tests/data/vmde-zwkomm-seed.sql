@@ -1,4 +1,4 @@
--- Seed for VMDE-05 with picking-run markers (issue 44.1): article A-200 (12 pieces on place 11), pallet 1951 of 2026 on
+-- Seed for VMDE-05 with picking-run markers: article A-200 (12 pieces on place 11), pallet 1951 of 2026 on
 -- place 11 with position 1 = 18 A-100 and position 2 = 12 A-200, and three picking documents (type V-KO of
 -- vmde-seed.sql) of device VMDE: 2612190051 start (a reference of quantity 0), 6 A-100 from 1951/1, 4 A-200 from
 -- 1951/2, end on place 21 (a new pallet: a reference of quantity 0 without a pallet); 2612190052 the same two lines
