@@ -470,10 +470,10 @@ namespace belnetor.Sage100.Integration.Telrirel
                     pl.AddClauseParameter("BelID", stck.BelegHandle, ClauseParameterComparisonType.NotEquals);
                     pl.AddClauseParameter("BelPosStID", stck.Handle, ClauseParameterComparisonType.NotEquals);
 
-                    VKBelegeStuecklistenSet test = man.MainDevice.Entities.VKBelegeStuecklisten.GetList(pl);
+                    VKBelegeStuecklistenSet stuecklisten = man.MainDevice.Entities.VKBelegeStuecklisten.GetList(pl);
 
-                    if (test != null && test.Any())
-                        stck.MengeFaktor = test.OrderBy(b => b.BelIDValue).FirstOrDefault().MengeFaktorValue;
+                    if (stuecklisten != null && stuecklisten.Any())
+                        stck.MengeFaktor = stuecklisten.OrderBy(b => b.BelIDValue).FirstOrDefault().MengeFaktorValue;
                 }
                 else
                 {

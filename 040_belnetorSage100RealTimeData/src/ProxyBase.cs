@@ -489,8 +489,8 @@ namespace belnetor.Sage100.RealTimeData
             {
                 // IsDeleted is not stored as a field when present; it only sets the container
                 // state to Deleted when true, and false leaves the state alone.
-                var test = Convert.ToBoolean(parameters["IsDeleted"]);
-                if (test)
+                var isDeleted = Convert.ToBoolean(parameters["IsDeleted"]);
+                if (isDeleted)
                     container.State = DataContainerState.Deleted;
             }
             else
@@ -549,8 +549,8 @@ namespace belnetor.Sage100.RealTimeData
 
             if (bag.ExistParameter("IsDeleted"))
             {
-                var test = Convert.ToBoolean(bag.ShortValues["IsDeleted"]);
-                if (test)
+                var isDeleted = Convert.ToBoolean(bag.ShortValues["IsDeleted"]);
+                if (isDeleted)
                     container.State = DataContainerState.Deleted;
             }
 

@@ -1119,13 +1119,13 @@ namespace belnetor.Sage100.Wawi.Etikettierung.RealTimeData
                 {
                     // User mode saves only the first row's printer and report, and saves nothing
                     // when ConfigItems is empty.
-                    MenuEtikettendruckConfigItem dummyItem = item.ConfigItems.FirstOrDefault();
-                    if (dummyItem == null)
+                    MenuEtikettendruckConfigItem firstConfigItem = item.ConfigItems.FirstOrDefault();
+                    if (firstConfigItem == null)
                         return;
                     var etikettConfigItem = new EtikettConfig
                     {
-                        Report = dummyItem.Bericht,
-                        Printer = dummyItem.Drucker
+                        Report = firstConfigItem.Bericht,
+                        Printer = firstConfigItem.Drucker
                     };
 
                     EtikettConfigData.Save(_mandant.MainDevice.RealConnection(), _mandant.MainDevice.RealTransaction(),

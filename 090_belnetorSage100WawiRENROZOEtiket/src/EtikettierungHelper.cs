@@ -22,7 +22,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
     public static class EtikettierungHelper
     {
         /// <summary>
-        /// Each key has the form "serial:food", for example "123456:1". Parts that fail to parse
+        /// Each key has the form "serial:year", for example "123456:1". Parts that fail to parse
         /// become 0; a key without a colon throws IndexOutOfRangeException. Any unit that is not
         /// found aborts the whole call before anything is printed.
         /// </summary>
@@ -34,9 +34,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Etikettierung
             foreach (var s in versandeinheitenKeys)
             {
                 long.TryParse(s.Split(':')[0], out long seriennummer);
-                short.TryParse(s.Split(':')[1], out short food);
+                short.TryParse(s.Split(':')[1], out short belegJahr);
 
-                var vorratsPalette = palettenManager.GetPaletteStamm(seriennummer, food) ?? throw new OfficeLineException(string.Format("Versandeinheit {0}:{1} nicht gefunden.", seriennummer, food));
+                var vorratsPalette = palettenManager.GetPaletteStamm(seriennummer, belegJahr) ?? throw new OfficeLineException(string.Format("Versandeinheit {0}:{1} nicht gefunden.", seriennummer, belegJahr));
 
                 versandeinheiten.Add(vorratsPalette);
             }

@@ -13,9 +13,9 @@ namespace Microsoft.Office.Interop.Excel
 
         public Range Range(object cell1, object cell2)
         {
-            var a = ((Range)cell1).XLRange.RangeAddress.FirstAddress;
-            var b = ((Range)cell2).XLRange.RangeAddress.LastAddress;
-            return new Range(_sheet.Range(a, b), _sheet);
+            var first = ((Range)cell1).XLRange.RangeAddress.FirstAddress;
+            var last = ((Range)cell2).XLRange.RangeAddress.LastAddress;
+            return new Range(_sheet.Range(first, last), _sheet);
         }
 
         public Range Columns => new Range(_sheet.RangeUsed() ?? _sheet.Range(1, 1, 1, 1), _sheet);

@@ -393,8 +393,8 @@ namespace SqlServerStandIn
             {
                 if (node is TSqlIf branch)
                 {
-                    var test = Prepared("SELECT CASE WHEN " + branch.Condition + " THEN 1 ELSE 0 END").ExecuteScalar();
-                    if (Run(Convert.ToInt64(test) != 0 ? branch.Then : branch.Else, results, ref rows)) return true;
+                    var conditionValue = Prepared("SELECT CASE WHEN " + branch.Condition + " THEN 1 ELSE 0 END").ExecuteScalar();
+                    if (Run(Convert.ToInt64(conditionValue) != 0 ? branch.Then : branch.Else, results, ref rows)) return true;
                 }
                 else if (node is TSqlWhile loop)
                 {

@@ -138,9 +138,9 @@ namespace GeplanteAufgaben.Tests
         /// <summary>Hands each report on synchronously (Progress&lt;T&gt; would post it to the thread pool).</summary>
         internal class Progress : IProgress<TaskExecutionProgressReport>
         {
-            private readonly Action<TaskExecutionProgressReport> _a;
-            public Progress(Action<TaskExecutionProgressReport> a) => _a = a;
-            public void Report(TaskExecutionProgressReport value) => _a(value);
+            private readonly Action<TaskExecutionProgressReport> _report;
+            public Progress(Action<TaskExecutionProgressReport> report) => _report = report;
+            public void Report(TaskExecutionProgressReport value) => _report(value);
         }
     }
 }

@@ -155,8 +155,8 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BlobStorage
 
                 MemoryStream memory = new MemoryStream();
 
-                string tmppath = GetBlobPath(mandantSpecfic);
-                string path = tmppath + "/" + fileName;
+                string blobPath = GetBlobPath(mandantSpecfic);
+                string path = blobPath + "/" + fileName;
                 IBlob blob = Container.GetBlobReference(path);
                 // A missing blob yields an empty stream rather than an exception, so callers
                 // cannot tell an absent file from an empty one.
@@ -186,8 +186,8 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BlobStorage
                 // Das Container-Objekt des BlobStorage holen
                 IContainer Container = GetContainer();
 
-                string tmppath = GetBlobPath(mandantSpecfic);
-                string path = tmppath + "/" + fileName;
+                string blobPath = GetBlobPath(mandantSpecfic);
+                string path = blobPath + "/" + fileName;
                 IBlob blob = Container.GetBlobReference(path);
                 // The blob is deleted first, so the upload fully replaces any earlier content and
                 // metadata.
@@ -231,8 +231,8 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BlobStorage
                 // Das Container-Objekt des BlobStorage holen
                 IContainer Container = GetContainer();
 
-                string tmppath = GetBlobPath(mandantSpecfic);
-                string path = tmppath + "/" + fileName;
+                string blobPath = GetBlobPath(mandantSpecfic);
+                string path = blobPath + "/" + fileName;
                 IBlob blob = Container.GetBlobReference(path);
                 blob.DeleteIfExists();
                 // Returns true when the blob is gone after the call, including when it never

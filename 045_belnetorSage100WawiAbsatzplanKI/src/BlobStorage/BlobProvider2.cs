@@ -100,8 +100,8 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BlobStorage
 
                 MemoryStream memory = new MemoryStream();
 
-                string tmppath = GetBlobPath(mandantSpecfic);
-                string path = tmppath + "/" + fileName;
+                string blobPath = GetBlobPath(mandantSpecfic);
+                string path = blobPath + "/" + fileName;
                 IBlob blob = Container.GetBlobReference(path);
                 // A missing blob gives an empty stream positioned at 0, so callers see it as a
                 // file with no lines.

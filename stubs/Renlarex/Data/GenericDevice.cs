@@ -345,10 +345,10 @@ namespace Renlarex.OfficeLine.Data
 
     internal sealed class GenericReader : IGenericReader
     {
-        private readonly IDataReader _r;
-        public GenericReader(IDataReader r) { _r = r; }
-        public bool HasRows => !(_r is DbDataReader d) || d.HasRows;
-        private object V(string name) => _r[name];
+        private readonly IDataReader _reader;
+        public GenericReader(IDataReader reader) { _reader = reader; }
+        public bool HasRows => !(_reader is DbDataReader d) || d.HasRows;
+        private object V(string name) => _reader[name];
         public bool IsDBNull(string name) => Renlarex.Core.Tools.ConversionHelper.IsNullValue(V(name));
         public string GetString(string name) => Renlarex.Core.Tools.ConversionHelper.ToString(V(name));
         public short GetInt16(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt16(V(name));
@@ -363,41 +363,41 @@ namespace Renlarex.OfficeLine.Data
         public long GetInt64(string name) => Renlarex.Core.Tools.ConversionHelper.ToInt64(V(name));
         public int? GetNullableInt32(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (int?)null : Renlarex.Core.Tools.ConversionHelper.ToInt32(v); }
         public bool? GetNullableDBBoolean(string name) { var v = V(name); return Renlarex.Core.Tools.ConversionHelper.IsNullValue(v) ? (bool?)null : Renlarex.Core.Tools.ConversionHelper.ToBoolean(v); }
-        public object this[int i] => _r[i];
-        public object this[string name] => _r[name];
-        public int Depth => _r.Depth;
-        public bool IsClosed => _r.IsClosed;
-        public int RecordsAffected => _r.RecordsAffected;
-        public int FieldCount => _r.FieldCount;
-        public void Close() => _r.Close();
-        public void Dispose() => _r.Dispose();
-        public bool GetBoolean(int i) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(_r.GetValue(i));
-        public byte GetByte(int i) => _r.GetByte(i);
-        public long GetBytes(int i, long fieldOffset, byte[] buffer, int bufferoffset, int length) => _r.GetBytes(i, fieldOffset, buffer, bufferoffset, length);
-        public char GetChar(int i) => _r.GetChar(i);
-        public long GetChars(int i, long fieldoffset, char[] buffer, int bufferoffset, int length) => _r.GetChars(i, fieldoffset, buffer, bufferoffset, length);
-        public IDataReader GetData(int i) => _r.GetData(i);
-        public string GetDataTypeName(int i) => _r.GetDataTypeName(i);
-        public DateTime GetDateTime(int i) => _r.GetDateTime(i);
-        public decimal GetDecimal(int i) => _r.GetDecimal(i);
-        public double GetDouble(int i) => _r.GetDouble(i);
-        public Type GetFieldType(int i) => _r.GetFieldType(i);
-        public float GetFloat(int i) => _r.GetFloat(i);
-        public Guid GetGuid(int i) => _r.GetGuid(i);
-        public short GetInt16(int i) => _r.GetInt16(i);
-        public int GetInt32(int i) => _r.GetInt32(i);
-        public long GetInt64(int i) => _r.GetInt64(i);
-        public string GetName(int i) => _r.GetName(i);
-        public int GetOrdinal(string name) => _r.GetOrdinal(name);
-        public DataTable GetSchemaTable() => _r.GetSchemaTable();
-        public string GetString(int i) => _r.GetString(i);
-        public object GetValue(int i) => _r.GetValue(i);
-        public object GetValue(string name) => _r[name];
-        public bool Contains(string name) { for (int i = 0; i < _r.FieldCount; i++) if (string.Equals(_r.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
-        public int GetValues(object[] values) => _r.GetValues(values);
-        public bool IsDBNull(int i) => _r.IsDBNull(i);
-        public bool NextResult() => _r.NextResult();
-        public bool Read() => _r.Read();
+        public object this[int i] => _reader[i];
+        public object this[string name] => _reader[name];
+        public int Depth => _reader.Depth;
+        public bool IsClosed => _reader.IsClosed;
+        public int RecordsAffected => _reader.RecordsAffected;
+        public int FieldCount => _reader.FieldCount;
+        public void Close() => _reader.Close();
+        public void Dispose() => _reader.Dispose();
+        public bool GetBoolean(int i) => Renlarex.Core.Tools.ConversionHelper.ToBoolean(_reader.GetValue(i));
+        public byte GetByte(int i) => _reader.GetByte(i);
+        public long GetBytes(int i, long fieldOffset, byte[] buffer, int bufferoffset, int length) => _reader.GetBytes(i, fieldOffset, buffer, bufferoffset, length);
+        public char GetChar(int i) => _reader.GetChar(i);
+        public long GetChars(int i, long fieldoffset, char[] buffer, int bufferoffset, int length) => _reader.GetChars(i, fieldoffset, buffer, bufferoffset, length);
+        public IDataReader GetData(int i) => _reader.GetData(i);
+        public string GetDataTypeName(int i) => _reader.GetDataTypeName(i);
+        public DateTime GetDateTime(int i) => _reader.GetDateTime(i);
+        public decimal GetDecimal(int i) => _reader.GetDecimal(i);
+        public double GetDouble(int i) => _reader.GetDouble(i);
+        public Type GetFieldType(int i) => _reader.GetFieldType(i);
+        public float GetFloat(int i) => _reader.GetFloat(i);
+        public Guid GetGuid(int i) => _reader.GetGuid(i);
+        public short GetInt16(int i) => _reader.GetInt16(i);
+        public int GetInt32(int i) => _reader.GetInt32(i);
+        public long GetInt64(int i) => _reader.GetInt64(i);
+        public string GetName(int i) => _reader.GetName(i);
+        public int GetOrdinal(string name) => _reader.GetOrdinal(name);
+        public DataTable GetSchemaTable() => _reader.GetSchemaTable();
+        public string GetString(int i) => _reader.GetString(i);
+        public object GetValue(int i) => _reader.GetValue(i);
+        public object GetValue(string name) => _reader[name];
+        public bool Contains(string name) { for (int i = 0; i < _reader.FieldCount; i++) if (string.Equals(_reader.GetName(i), name, StringComparison.OrdinalIgnoreCase)) return true; return false; }
+        public int GetValues(object[] values) => _reader.GetValues(values);
+        public bool IsDBNull(int i) => _reader.IsDBNull(i);
+        public bool NextResult() => _reader.NextResult();
+        public bool Read() => _reader.Read();
     }
 
     /// <summary>Single-value lookups: SELECT field FROM table WHERE clause.</summary>

@@ -127,8 +127,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
             {
                 // The bag is passed by ref, hence the local copy; client infos move from the item
                 // into the container.
-                ParameterBag dummyBag = bo.Bag;
-                DataContainerHelper.ClientInfosToContainer(ref dummyBag, dto);
+                ParameterBag bag = bo.Bag;
+                DataContainerHelper.ClientInfosToContainer(ref bag, dto);
 
                 // A Versandeinheit of 0 yields the key "0","0" whatever Belegjahr holds, so every
                 // unsaved pallet shares one key. Example: Versandeinheit 0, Belegjahr 2023 gives
@@ -180,8 +180,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
         {
             try
             {
-                ParameterBag dummyBag = bo.Bag;
-                DataContainerHelper.ContainerToClientInfos(ref dummyBag, dto);
+                ParameterBag bag = bo.Bag;
+                DataContainerHelper.ContainerToClientInfos(ref bag, dto);
 
                 string[] keys = DataContainerHelper.DecodeKeys(dto.KeyValue);
                 // Fewer than two key parts leave Versandeinheit and Belegjahr as they were on the

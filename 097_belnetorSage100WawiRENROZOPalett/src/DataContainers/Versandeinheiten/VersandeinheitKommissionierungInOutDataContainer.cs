@@ -128,8 +128,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
             {
                 // Copy of bo.Bag because the helper takes it by ref; the client infos of the item
                 // travel in the container this way.
-                ParameterBag dummyBag = bo.Bag;
-                DataContainerHelper.ClientInfosToContainer(ref dummyBag, dto);
+                ParameterBag bag = bo.Bag;
+                DataContainerHelper.ClientInfosToContainer(ref bag, dto);
 
                 // Key is the RecordId alone; FillBoIntern reads it back as keys[0], so the order
                 // and count here must match there.
@@ -184,8 +184,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.Ver
             {
                 // Reverse of the outbound step: client infos in the container are written into the
                 // item's bag.
-                ParameterBag dummyBag = bo.Bag;
-                DataContainerHelper.ContainerToClientInfos(ref dummyBag, dto);
+                ParameterBag bag = bo.Bag;
+                DataContainerHelper.ContainerToClientInfos(ref bag, dto);
 
                 string[] keys = DataContainerHelper.DecodeKeys(dto.KeyValue);
                 // A null key array leaves RecordId untouched here; the value read from the
