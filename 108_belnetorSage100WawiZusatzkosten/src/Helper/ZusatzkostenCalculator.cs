@@ -208,7 +208,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 else
                 {
                     // Wenn Priorität oder Höhere Preis überschreiben den Betrag mit 0 Wert
-                    if (this.ZusatzkostenArt?.Prioritaet == (int)0)
+                    if (this.ZusatzkostenArt?.Prioritaet == 0)
                     {
                         // Kein Prio gewählt --> Alter Betrag wird angezeigt
                     }
@@ -425,7 +425,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
             try
             {
                 // Zkitem abholen, die höhere Priorität haben und Betrag enthalten.
-                list = zkItem1.ParentCollection.Where(p => (p.ZusatzkostenArt?.Prioritaet != (int)0 &&
+                list = zkItem1.ParentCollection.Where(p => (p.ZusatzkostenArt?.Prioritaet != 0 &&
                                                                  p.ZusatzkostenArt?.Prioritaet < ZusatzkostenArt?.Prioritaet) &&
                                                                  p.GesamtBetragEwInternOhnePrio != decimal.Zero).ToList();
 
