@@ -3,7 +3,7 @@ using Xamarin.Forms;
 namespace belnetor.Mde.Next
 {
     /// <summary>
-    /// The DataTemplate factories that App.2.xaml.cs registers. Where a piece of App already holds
+    /// The DataTemplate factories that App.Resources.xaml.cs registers. Where a piece of App already holds
     /// the cell under another name, the factory hands on to it; the other cells (their pieces are
     /// left out of the build) are the plain list cell the pieces share: a bold first line, further
     /// lines in gray, a separator below.
