@@ -4412,7 +4412,7 @@ CREATE TABLE ELBELORTextbausteinePlatzhalter (
     PRIMARY KEY (Klasse, Platzhalter)
 )
 GO
--- 015 MdeBuildAbfBelege.8.vb l.353/466, MdeBuildAbfBelege.9.vb l.71, MdeBuildAbf.8.vb l.42, AbfBelegData.vb l.35 (VMDE-03,
+-- 015 MdeBuildAbfBelege.Transform.vb l.353/466, MdeBuildAbfBelege.SaveValidation.vb l.71, MdeBuildAbf.SaveValidation.vb l.42, AbfBelegData.vb l.35 (VMDE-03,
 -- surcharges of the process / of the source document): the surcharge types
 CREATE TABLE ELBELORZuschlagsarten (
     Mandant smallint NOT NULL,
@@ -4421,7 +4421,7 @@ CREATE TABLE ELBELORZuschlagsarten (
     PRIMARY KEY (Mandant, ZuschlagID)
 )
 GO
--- 015 AbfBelegData.vb l.22 (via BelegeTable)/l.129, MdeBuildAbfBelege.9.vb l.28 (VMDE-03): the surcharges of a sales document
+-- 015 AbfBelegData.vb l.22 (via BelegeTable)/l.129, MdeBuildAbfBelege.SaveValidation.vb l.28 (VMDE-03): the surcharges of a sales document
 CREATE TABLE KHKVKBelegeZuschlaege (
     Mandant smallint NOT NULL,
     BelID int NOT NULL,
