@@ -4,7 +4,7 @@ Imports Xunit
 
 ''' <summary>The jobs VPAL-15 … VPAL-17 of 151 on the company of data/vpal-3.sql (order 3001 of PC-300 with internal order
 ''' 3601, label job 3002 on machine 07, applicator rows 3101/3102, scanned pallet 3201).</summary>
-Public Class PalettenJobTests3
+Public Class ProduktionsPalettenJobTests
     Implements IDisposable
 
     ' each test's own copy of the company database, removed afterwards

@@ -8,7 +8,7 @@ Imports Xunit
 
 ''' <summary>The jobs VPAL-06 … VPAL-11 of 019 on the company of data/vpal-2.sql (delivery notes 2001/2002/2004 of D20000,
 ''' pre-picking 2003, transport unit PB-TE-2001, pallet production order 2501, article PB-100).</summary>
-Public Class PalettenJobTests2
+Public Class PalettenVersandJobTests
 
     ''' <summary>smtp-sink on 127.0.0.1:2526 (the seed's mail settings) writing each mail into a new folder, for the run of body.</summary>
     Private Shared Function WithSmtpSink(body As Action) As String
