@@ -10,9 +10,9 @@ namespace belnetor.Mde.Next
     /// </summary>
     public partial class App
     {
-        private object LoadSollBelegTemplate() => new ae().LoadDataTemplate();
-        private object LoadErfassteBelegTemplate() => new ae().LoadDataTemplate();
-        private object LoadBelegFaAsSollbelegTemplate() => new ae().LoadDataTemplate();
+        private object LoadSollBelegTemplate() => new BelegTemplateLoader().LoadDataTemplate();
+        private object LoadErfassteBelegTemplate() => new BelegTemplateLoader().LoadDataTemplate();
+        private object LoadBelegFaAsSollbelegTemplate() => new BelegTemplateLoader().LoadDataTemplate();
         private object LoadLadungstraegerTemplate() => ListCell("Ladungstraeger", "Bezeichnung");
         private object LoadBelegFaTemplate() => ListCell("Matchcode", "Sollstarttermin", "BelId");
         private object LoadPpsZeitFaBelegPositionTemplate() => ListCell("Matchcode", "RessourceNummer", "AGMatchcode");

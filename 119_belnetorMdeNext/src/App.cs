@@ -4,7 +4,7 @@ namespace belnetor.Mde.Next
 {
 	public partial class App : global::Xamarin.Forms.Application
 	{
-		private sealed partial class ae
+		private sealed partial class BelegTemplateLoader
 		{
 			/// <summary>
 			/// Builds one list cell: a 10-unit coloured bar on each side, a 2x2 grid of bound

@@ -6,7 +6,7 @@ namespace belnetor.Mde.Next.Views
 {
     public partial class BelegPositiondetailsPage : TabbedPage
     {
-        private sealed partial class eh
+        private sealed partial class ChargenTemplateLoader
         {
             /// <summary>
             /// Builds one list row: a grid with the batch, expiry date, quantity and package count,

@@ -4,7 +4,7 @@ using Xamarin.Forms.Xaml;
 
 namespace belnetor.Mde.Next.Views {
     public partial class BelegPositiondetailsPage : global::Xamarin.Forms.TabbedPage {
-        private sealed partial class ei {
+        private sealed partial class SeriennummerColliTemplateLoader {
             /// <summary>
             /// Builds one list row per call; each call returns a fresh ViewCell, so no view is
             /// shared between rows.

@@ -6,7 +6,7 @@ namespace belnetor.Mde.Next.Views
 {
     public partial class BelegPositionenPage : ContentPage
     {
-        private sealed partial class ep
+        private sealed partial class OnlineProduktionTemplateLoader
         {
             /// <summary>
             /// Builds the cell template for one document position; every label binds to the cell's

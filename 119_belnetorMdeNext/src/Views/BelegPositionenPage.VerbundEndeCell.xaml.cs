@@ -6,7 +6,7 @@ namespace belnetor.Mde.Next.Views
 {
 	public partial class BelegPositionenPage : ContentPage
 	{
-		private sealed partial class eu
+		private sealed partial class VerbundEndeTemplateLoader
 		{
 			/// <summary>
 			/// Builds a fresh cell each call, so every row gets its own view tree.

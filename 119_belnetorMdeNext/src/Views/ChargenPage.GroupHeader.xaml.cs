@@ -6,13 +6,13 @@ namespace belnetor.Mde.Next.Views
 {
 	public partial class ChargenPage : Xamarin.Forms.ContentPage
 	{
-	private sealed class fu
+	private sealed class GroupHeaderTemplateLoader
 	{
 		internal object[] parentValues;
 
 		internal ChargenPage root;
 
-		public fu()
+		public GroupHeaderTemplateLoader()
 		{
 		}
 

@@ -12,7 +12,7 @@ namespace belnetor.Mde.Next.Views {
         public ChargenPage(ChargeBestandViewModel vm) {
             InitializeComponent();
             // the group header cell of ChargenPage.GroupHeader
-            list.GroupHeaderTemplate = new DataTemplate(new fu { root = this }.LoadDataTemplate);
+            list.GroupHeaderTemplate = new DataTemplate(new GroupHeaderTemplateLoader { root = this }.LoadDataTemplate);
             BindingContext = vm;
         }
         #endregion

@@ -7,7 +7,7 @@ namespace belnetor.Mde.Next.Views
 {
     public partial class ErfassungColliPage : ContentPage
     {
-        private sealed partial class ga
+        private sealed partial class ColliCellLoader
         {
             /// <summary>
             /// The template builds one ViewCell per row. The caller receives it as an object.

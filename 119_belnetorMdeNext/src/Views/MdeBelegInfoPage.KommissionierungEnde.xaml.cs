@@ -6,7 +6,7 @@ namespace belnetor.Mde.Next.Views {
 
     public partial class MdeBelegInfoPage : global::Xamarin.Forms.ContentPage {
 
-        private sealed partial class jo {
+        private sealed partial class KommissionierungEndeTemplateLoader {
 
             /// <summary>
             /// Builds one list cell: a bold heading, a two-by-two grid with captions above their

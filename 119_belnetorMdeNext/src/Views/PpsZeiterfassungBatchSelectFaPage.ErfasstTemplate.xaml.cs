@@ -4,7 +4,7 @@ using Xamarin.Forms.Internals;
 namespace belnetor.Mde.Next.Views {
 
     public partial class PpsZeiterfassungBatchSelectFaPage: ContentPage {
-        private sealed partial class kn {
+        private sealed partial class ErfasstTemplateLoader {
             /// <summary>
             /// Builds one list row as a ViewCell: order number over article number on the left, a
             /// delete icon on the right. Bindings resolve against the row's BindingContext, so each

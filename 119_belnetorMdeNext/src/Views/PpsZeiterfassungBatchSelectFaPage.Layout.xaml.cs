@@ -69,13 +69,13 @@ namespace belnetor.Mde.Next.Views {
 
             // Resources
             Resources = resources;
-            var erfasstTemplateLoader = new kn {
+            var erfasstTemplateLoader = new ErfasstTemplateLoader {
                 parentValues = new object[] { erfasstTemplate, resources, this },
                 root = this
             };
             ((IDataTemplate)erfasstTemplate).LoadTemplate = erfasstTemplateLoader.LoadDataTemplate;
             resources.Add("ErfasstTemplate", erfasstTemplate);
-            var stammTemplateLoader = new ko {
+            var stammTemplateLoader = new StammTemplateLoader {
                 parentValues = new object[] { stammTemplate, resources, this },
                 root = this
             };

@@ -5,7 +5,7 @@ namespace belnetor.Mde.Next.Views
 {
     public partial class PpsZeiterfassungBatchSelectFaPage
     {
-        private sealed partial class ko
+        private sealed partial class StammTemplateLoader
         {
             /// <summary>
             /// Builds one list row per call, so every row gets its own cell, name scope and

@@ -5,7 +5,7 @@ namespace belnetor.Mde.Next.Views
 {
 	public partial class SeriennummerPage : ContentPage
 	{
-		private sealed partial class kw
+		private sealed partial class SeriennummernTemplateLoader
 		{
 			/// <summary>
 			/// Builds one list row in code: the colour bar, the serial number, the delete icon and

@@ -22,7 +22,7 @@ namespace belnetor.Mde.Next.Views
 			Resources = resources;
 
 			var seriennummernTemplate = new DataTemplate();
-			((IDataTemplate)seriennummernTemplate).LoadTemplate = new kw
+			((IDataTemplate)seriennummernTemplate).LoadTemplate = new SeriennummernTemplateLoader
 			{
 				parentValues = new object[] { seriennummernTemplate, resources, this },
 				root = this
@@ -30,7 +30,7 @@ namespace belnetor.Mde.Next.Views
 			resources.Add("Seriennummern", seriennummernTemplate);
 
 			var lagerbestandTemplate = new DataTemplate();
-			((IDataTemplate)lagerbestandTemplate).LoadTemplate = new kx
+			((IDataTemplate)lagerbestandTemplate).LoadTemplate = new SeriennummernLagerbestandTemplateLoader
 			{
 				parentValues = new object[] { lagerbestandTemplate, resources, this },
 				root = this
@@ -92,7 +92,7 @@ namespace belnetor.Mde.Next.Views
 			list.Behaviors.Add(itemTappedBehavior);
 
 			var groupHeaderTemplate = new DataTemplate();
-			((IDataTemplate)groupHeaderTemplate).LoadTemplate = new ky
+			((IDataTemplate)groupHeaderTemplate).LoadTemplate = new GroupHeaderTemplateLoader
 			{
 				parentValues = new object[] { groupHeaderTemplate, list, content, this },
 				root = this

@@ -16,12 +16,12 @@ namespace belnetor.Mde.Next.Views
 			list = this.FindByName<ListView>("list");
 		}
 
-		private sealed partial class kw
+		private sealed partial class SeriennummernTemplateLoader
 		{
 			internal object[] parentValues;
 			internal SeriennummerPage root;
 
-			public kw()
+			public SeriennummernTemplateLoader()
 			{
 			}
 		}

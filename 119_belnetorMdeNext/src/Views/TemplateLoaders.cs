@@ -8,15 +8,15 @@ namespace belnetor.Mde.Next.Views
 {
     public partial class BelegPositionenPage
     {
-        private sealed partial class ep { internal object[] parentValues; internal BelegPositionenPage root; }
-        private sealed partial class eu { internal object[] parentValues; internal BelegPositionenPage root; }
+        private sealed partial class OnlineProduktionTemplateLoader { internal object[] parentValues; internal BelegPositionenPage root; }
+        private sealed partial class VerbundEndeTemplateLoader { internal object[] parentValues; internal BelegPositionenPage root; }
 
-        private object LoadOnlineProduktionHeaderPosition() => new ep { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
-        private object LoadOnlineProduktionEndePosition() => new ep { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
+        private object LoadOnlineProduktionHeaderPosition() => new OnlineProduktionTemplateLoader { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
+        private object LoadOnlineProduktionEndePosition() => new OnlineProduktionTemplateLoader { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
         private object LoadKommStartPosition() => CreateKommissionierungStartTemplate().CreateContent();
         private object LoadKommEndePosition() => CreateKommissionierungEndeTemplate().CreateContent();
         private object LoadVerbundPosition() => CreateVerbundCell();
-        private object LoadVerbundEndePosition() => new eu { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
+        private object LoadVerbundEndePosition() => new VerbundEndeTemplateLoader { root = this, parentValues = new object[] { this } }.LoadDataTemplate();
         private object LoadStandardPosition() => CreatePositionCell();
         private object LoadSollBelegPosition() => PositionDataTemplate().CreateContent();
         private object LoadInventurLeerLagerplatzPosition() => CreatePositionCell();
@@ -25,12 +25,12 @@ namespace belnetor.Mde.Next.Views
 
     public partial class BelegPositiondetailsPage
     {
-        private sealed partial class eh { internal object[] parentValues; }
+        private sealed partial class ChargenTemplateLoader { internal object[] parentValues; }
     }
 
     public partial class MdeBelegInfoPage
     {
-        private sealed partial class jo { internal object[] parentValues; }
+        private sealed partial class KommissionierungEndeTemplateLoader { internal object[] parentValues; }
     }
 
     public partial class ErfassungColliPage
@@ -39,7 +39,7 @@ namespace belnetor.Mde.Next.Views
         {
             internal object[] parentValues;
             internal ErfassungColliPage root;
-            internal object LoadDataTemplate() => new ga().LoadDataTemplate();
+            internal object LoadDataTemplate() => new ColliCellLoader().LoadDataTemplate();
         }
     }
 
@@ -62,14 +62,14 @@ namespace belnetor.Mde.Next.Views
 
     public partial class SeriennummerPage
     {
-        private sealed class kx
+        private sealed class SeriennummernLagerbestandTemplateLoader
         {
             internal object[] parentValues;
             internal SeriennummerPage root;
             internal object LoadDataTemplate() => new SeriennummerCellTemplate().LoadDataTemplate();
         }
 
-        private sealed class ky
+        private sealed class GroupHeaderTemplateLoader
         {
             internal object[] parentValues;
             internal SeriennummerPage root;
@@ -121,8 +121,8 @@ namespace belnetor.Mde.Next.Views
     public partial class PpsZeiterfassungBatchSelectFaPage
     {
         private ListView list;
-        private sealed partial class kn { internal object[] parentValues; internal PpsZeiterfassungBatchSelectFaPage root; }
-        private sealed partial class ko { internal object[] parentValues; internal PpsZeiterfassungBatchSelectFaPage root; }
+        private sealed partial class ErfasstTemplateLoader { internal object[] parentValues; internal PpsZeiterfassungBatchSelectFaPage root; }
+        private sealed partial class StammTemplateLoader { internal object[] parentValues; internal PpsZeiterfassungBatchSelectFaPage root; }
     }
 
     public partial class PaletteSelectPage
