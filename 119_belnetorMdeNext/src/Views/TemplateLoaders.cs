@@ -1,7 +1,7 @@
 using System.Threading.Tasks;
 using Xamarin.Forms;
 
-// The cell factories that the code-built InitializeComponent pieces (*.2.xaml.cs) name, joined
+// The cell factories that the code-built InitializeComponent pieces (<Page>.Layout.xaml.cs) name, joined
 // to the cell bodies that stand in the other pieces of the same page under other names; and the
 // fields parentValues/root that the XAML generator gives each template loader.
 namespace belnetor.Mde.Next.Views
