@@ -197,6 +197,7 @@ namespace belnetor.Disposition
                     BestandBasis = BestandBasis.GetValueOrDefault() - required;
                     results.Add(new BestandItem
                                 {
+                                    Standort = Standort,
                                     Menge = required,
                                 });
                     return results;
@@ -204,6 +205,7 @@ namespace belnetor.Disposition
 
                 results.Add(new BestandItem
                             {
+                                Standort = Standort,
                                 Menge = BestandBasis.GetValueOrDefault(),
                             });
                 BestandBasis = 0;
@@ -227,6 +229,7 @@ namespace belnetor.Disposition
                     BestandBasis = BestandBasis - required;
                     results.Add(new BestandItem
                     {
+                        Standort = Standort,
                         Menge = required,
                         Charge = charge.Charge,
                         Verfallsdatum = charge.Verfallsdatum
@@ -239,6 +242,7 @@ namespace belnetor.Disposition
                 required -= verfuegbar;
                 results.Add(new BestandItem
                             {
+                                Standort = Standort,
                                 Menge = verfuegbar,
                                 Charge = charge.Charge,
                                 Verfallsdatum = charge.Verfallsdatum

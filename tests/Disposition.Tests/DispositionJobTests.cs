@@ -72,6 +72,21 @@ namespace Disposition.Tests
                 Assert.Equal(40m, manager.Bestaende["d-200:0:ohne"].BestandBasis);
             }
         }
+
+        // DISPO-01: the planning engine (003 AutoDispoManager) makes the loaf's orders from its plan and spreads the
+        // stock over them: the earliest order takes the 40 loaves in stock, the later one none.
+        [Fact]
+        public void AutoDispoManager_SpreadsStockOverOrders()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                var manager = new AutoDispoManager(new MandantConfig());
+                manager.PrepareAuftrageParallel(conn, null, man.Id, DisArtikelData.Get(conn, null, man.Id));
+                var brot = manager.ResultAuftraege.Where(a => a.Artikelnummer == "D-200").OrderBy(a => a.Sollendetermin).ToList();
+                Assert.Equal(new[] { 40m, 0m }, brot.Select(a => a.MengeFromBestand.GetValueOrDefault()).ToArray());
+            }
+        }
     
         // DISPO-03 rules: the stack engine needs its parameters; a failure while writing is reported (error 25020) and
         // rolls the lines and the planning rows back.
