@@ -188,7 +188,10 @@ namespace belnetor.Disposition
             // Zero is rejected as well, even though the message says greater or equal.
             if (required <= 0) throw new ArgumentException("Required must be greater or equal 0");
             var results = new List<BestandItem>();
-            Termin = termin;
+            // The stock date only moves forward: the receipts up to it are in the stock already, so
+            // a pull for an earlier date must not let them be added again.
+            if (termin > Termin.GetValueOrDefault())
+                Termin = termin;
 
             if (chargenPflicht == 0)
             {

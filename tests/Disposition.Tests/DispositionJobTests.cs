@@ -87,6 +87,32 @@ namespace Disposition.Tests
                 Assert.Equal(new[] { 40m, 0m }, brot.Select(a => a.MengeFromBestand.GetValueOrDefault()).ToArray());
             }
         }
+
+        // DISPO-01: the loaf's stock (40) and its receipt of 100 on 15 Jan are handed out once over two passes of the
+        // stock distribution (003 DisBestandManager.DistributeBestand, as AutoDispoManager runs it level by level): the
+        // first pass takes all 140 up to 26 Jan; a later pass for 12 Jan and 26 Jan finds nothing left.
+        [Fact]
+        public void DisBestandManager_ReceiptCountedOnceOverPasses()
+        {
+            using (var man = DispoDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("insert into ELBELORDispoArtikel (Mandant, Artikelnummer, AuspraegungID, BelPosID, Type, Liefertermin, Menge) values (1, 'D-200', 0, 9001, 80, '2027-01-15', 100)");
+                var manager = new DisBestandManager(new MandantConfig());
+                manager.Init(conn, null, man.Id, DisArtikelData.Get(conn, null, man.Id));
+                var distribute = typeof(DisBestandManager).GetMethod("DistributeBestand", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic);
+                Func<DateTime, AutoDispoItem> auftrag = ende => new AutoDispoItem
+                {
+                    Mandant = 1, Artikelnummer = "D-200", AuspraegungID = 0, Standort = "ohne", Sollmenge = 500,
+                    Sollstarttermin = ende.AddDays(-2), Sollendetermin = ende, Planungszyklus = 7
+                };
+                var erster = new[] { auftrag(new DateTime(2027, 1, 19)) };
+                var zweiter = new[] { auftrag(new DateTime(2027, 1, 5)), auftrag(new DateTime(2027, 1, 19)) };
+                foreach (var lauf in new[] { erster, zweiter })
+                    distribute.Invoke(manager, new object[] { new AutoDispoItemCollection(), lauf.ToList(), new RessSwitchManager(), false, false });
+                Assert.Equal(140m, erster.Concat(zweiter).Sum(a => a.MengeFromBestand.GetValueOrDefault()));
+            }
+        }
     
         // DISPO-03 rules: the stack engine needs its parameters; a failure while writing is reported (error 25020) and
         // rolls the lines and the planning rows back.
