@@ -343,6 +343,28 @@ namespace Disposition.Tests
             }
         }
 
+        // DISPO-14: the history view with production (MitPps) lists the production order that takes 60 kg of the flour
+        // on 18 Jan (003 DispoverlaufData.GetProduktion, DisDispoverlauf).
+        [Fact]
+        public void DispoverlaufMitPps_ListsProductionOrder()
+        {
+            using (var man = DispoDatabase.Open053())
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("insert into ELBELORPpsFaBelege (Mandant, BelID, Belegjahr, Belegnummer, Artikelnummer, USER_Standort) values (1, 7001, 2027, 7001, 'D-200', 'ohne')");
+                conn.Execute("insert into ELBELORDispoArtikel (Mandant, Artikelnummer, AuspraegungID, BelPosID, Type, Liefertermin, Menge) values (1, 'D-100', 0, 7001, 70, '2027-01-18', -60)");
+                var drill = new DrilldownInformation();
+                drill.Keys.ParentKey1 = new DrilldownKey { Value = "D-100" }; drill.Keys.ParentKey2 = new DrilldownKey { Value = "0" }; drill.Keys.ParentKey4 = new DrilldownKey { Value = "ohne" };
+                var verlauf = new belnetor.Sage100.Wawi.Disposition.RealTimeData.BusinessProcess.DisDispoverlauf()
+                    .Run(man, new NamedParameters { new NamedParameter("MitPps", "-1") }, new RowSet(), drill, null);
+                Assert.Null(verlauf.ErrorMessage);
+                var fa = Assert.Single(verlauf, r => Convert.ToInt32(r["Erfassungsart"]) == 7);
+                Assert.Equal(7001, Convert.ToInt32(fa["Fertigungsauftrag"]));
+                Assert.Equal("D-200", fa["Fertigungsartikel"]);
+                Assert.Equal(-60m, Convert.ToDecimal(fa["Produktion"]));
+            }
+        }
+
         // DISPO-15: the cockpit's detail panels are shown as the user set them: listed panels per their setting, the
         // others hidden (part modification DispositionPartModification).
         [Fact]

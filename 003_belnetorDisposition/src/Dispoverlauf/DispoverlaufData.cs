@@ -230,7 +230,7 @@ namespace belnetor.Disposition.Dispoverlauf
             var query = "select @Rownumber + ROW_NUMBER() OVER(PARTITION BY ELBELORDispoArtikel.Liefertermin ORDER BY ELBELORDispoArtikel.Liefertermin ASC) AS Id, 3 AS SortIndex"
             + "    , 7 AS Erfassungsart, @Mandant AS ManId, @Artikelnummer AS Artikelnummer, @AuspraegungId AS AuspraegungId"
             + "    , ELBELORDispoArtikel.Liefertermin AS Termin, Left(ELBELORDispoArtikel.Lieferwoche, 4) + '/' + Right(ELBELORDispoArtikel.Lieferwoche, 2) AS Woche"
-            + "   , ELBELORPpsFaBelege.Belegjahr AS Jahr, ELBELORDispoArtikel.BelPosID AS BelegHandle, MIN(KHKPPsFaBelege.Belegnummer) AS Belegnummer, 'FA' AS Belegkennzeichen"
+            + "   , ELBELORPpsFaBelege.Belegjahr AS Jahr, ELBELORDispoArtikel.BelPosID AS BelegHandle, MIN(ELBELORPpsFaBelege.Belegnummer) AS Belegnummer, 'FA' AS Belegkennzeichen"
             + "   , ELBELORArtikel.Basismengeneinheit, ELBELORArtikel.DezimalstellenBasis"
             + "   , ELBELORDispoArtikel.Type AS DispoType, Sum(ELBELORDispoArtikel.Menge) AS Menge, NULL AS VorID, NULL AS VorPosID"
             + ", NULL Kto, NULL AS KtoMatchcode"
