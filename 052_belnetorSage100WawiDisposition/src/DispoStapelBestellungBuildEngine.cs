@@ -319,8 +319,16 @@ namespace belnetor.Sage100.Wawi.Disposition
                 }
                 else
                 {
-                    // The whole batch is saved again after each document that saved.
-                    DispostapelHelper.SaveDispostapel(_mandant, _dispostapel);
+                    // Only the lines of this document's supplier are written back (used up); the lines of
+                    // a document that did not save, or is still to come, keep their quantities.
+                    DispostapelHelper.SaveDispostapel(_mandant, new DispostapelItem
+                    {
+                        Mandant = _dispostapel.Mandant,
+                        Stapelkennung = _dispostapel.Stapelkennung,
+                        Stapeltyp = _dispostapel.Stapeltyp,
+                        USER_Standort = _dispostapel.USER_Standort,
+                        Positionen = _dispostapel.Positionen.FindAll(p => p.Lieferant == beleg.A0Konto)
+                    });
 
                     _resultItems.Add(new DisponierenResultItem
                     {

@@ -245,6 +245,31 @@ namespace Disposition.Tests
             }
         }
 
+        // DISPO-02 from a stack of two suppliers whose second order cannot be saved (its article is no longer in the
+        // article master): the failure is reported, the first supplier's order is made and its line used up, while the
+        // second supplier's line stays in the stack with its 4 sacks.
+        [Fact]
+        public void DispoStapelToBestellung_FailedOrderKeepsItsStackLine()
+        {
+            var file = DispoDatabase.NewFile();
+            RenlarexHost.HostSession.Seed(file, new[] { DispoDatabase.Data("dispo-stapel-seed.sql") });
+            using (var man = DispoDatabase.Open(file))
+            {
+                var conn = man.MainDevice.RealConnection();
+                conn.Execute("insert into ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, IstGesperrt, Aktiv) values ('L-200', 'K', 1, 'Muehle Sued', 0, -1)");
+                conn.Execute(@"insert into ELBELORDispoStapelPositionen (Mandant, ID, Stapelkennung, Artikelnummer, AuspraegungID, Lieferant, Liefertermin, Menge,
+                               MengeBasis, MengeEKUmrechnung, Einzelpreis, Preiseinheit, Rabatt) values (1, 2, 'ST-8', 'D-900', 0, 'L-200', '2027-01-20', 4, 100, 25, 10, 1, 0)");
+                var ex = Record.Exception(() => Macro(man, "DispoStapel", out var cancel, out var msg, "_Method=DispoStapelToBestellung", "_Dispostapel=ST-8", "_Belegkennzeichen=EBB", "_SessionId=5"));
+                Assert.Contains("D-900", ex.Message);
+                Assert.Equal(200m, conn.QuerySingle<decimal>("select p.MengeBasis from KHKEKBelege b join KHKEKBelegePositionen p on p.BelID = b.BelID where b.A0Empfaenger = 'L-100' and p.Artikelnummer = 'D-100'"));
+                var rest = conn.QuerySingle("select Lieferant, Menge, MengeBasis from ELBELORDispoStapelPositionen where Stapelkennung = 'ST-8'");
+                Assert.Equal("L-200", (string)rest.Lieferant);
+                Assert.Equal(4m, Convert.ToDecimal(rest.Menge));
+                Assert.Equal(100m, Convert.ToDecimal(rest.MengeBasis));
+                Assert.Equal(1, conn.QuerySingle<int>("select count(*) from ELBELORDispoStapel where Stapelkennung = 'ST-8'"));
+            }
+        }
+
         // DISPO-12: splitting a planning row: the form opens with the row's 130 kg as one position (data service
         // BelegAufteilenDataService, OpenForm); split into 80 kg on 20 Jan and 50 kg on 3 Feb with a document per date,
         // Execute makes two purchase orders (052 BestellungBuildEngine) and the row is done.
