@@ -235,6 +235,21 @@ Public Class IntegrationJobTests
         End Using
     End Sub
 
+    ' A document type's user fields (Extensions.BelegartExt) come from the company that asks: two companies in one
+    ' process whose sales type VBX has another export mode each get their own.
+    <Fact>
+    Public Sub BelegartUserProperties_PerCompany()
+        Dim modi As New List(Of Object)
+        For Each modus In {1, 2}
+            Using man = TestDatabase.Open()
+                Scalar(man, "INSERT INTO ELBELORVKBelegarten (Kennzeichen, Bezeichnung, USER_ExportModus) VALUES ('VBX', 'Export', " & modus & ")")
+                Dim belegart As New Renlarex.OfficeLine.Wawi.BelegBasic.Belegart With {.Erfassungsart = Renlarex.OfficeLine.Wawi.Tools.Erfassungsart.Verkauf, .Kennzeichen = "VBX"}
+                modi.Add(Convert.ToInt32(Extensions.BelegartExt.UserProperties(belegart, man)("USER_ExportModus").Value))
+            End Using
+        Next
+        Assert.Equal(New Object() {1, 2}, modi.ToArray())
+    End Sub
+
     ' VBB-08: objects and static calls by "Assembly, Type"; a missing assembly gives Nothing, a missing type throws.
     <Fact>
     Public Sub ObjectFactory_CreatesAndCalls()

@@ -12,8 +12,8 @@ Public Module BelegartExt
     ''' add UserDefinedFields to <see cref="Belegart"/>
     ''' </summary>
     Public Function UserProperties(aBelegart As Belegart, man As Mandant) As UserDefinedFieldCollection
-        ' The first call for an Erfassungsart and Kennzeichen fills the cache; later calls return
-        ' that same collection and do not query the table again.
+        ' The first call of a client for an Erfassungsart and Kennzeichen fills the cache; later
+        ' calls of that client return that same collection and do not query the table again.
         Return BelegartenCache.GetUserDefinedFields(man, aBelegart)
     End Function
 
@@ -85,14 +85,15 @@ Public Module BelegartExt
         ' stores already fetched UserDefinedFields for each Belegart
         Private Shared ReadOnly _belegartenUserDefinedFieldsCache As New Dictionary(Of String, UserDefinedFieldCollection)
 
-        Private Shared Function collectionKey(belegart As Belegart) As String
-            ' For example, Erfassungsart ELBELOREinkauf with Kennzeichen "ABC" gives "ELBELOREinkauf_ABC",
-            ' so purchase and sales types with the same Kennzeichen stay apart.
-            Return String.Format("{0}_{1}", belegart.Erfassungsart, belegart.Kennzeichen)
+        Private Shared Function collectionKey(man As Mandant, belegart As Belegart) As String
+            ' For example, client data set "Firma;1" with Erfassungsart ELBELOREinkauf and Kennzeichen "ABC"
+            ' gives "Firma;1_ELBELOREinkauf_ABC", so clients, and purchase and sales types with the same
+            ' Kennzeichen, stay apart.
+            Return String.Format("{0}_{1}_{2}", man.DatasetName, belegart.Erfassungsart, belegart.Kennzeichen)
         End Function
 
         Public Shared Function GetUserDefinedFields(man As Mandant, belegart As Belegart) As UserDefinedFieldCollection
-            Dim cKey = collectionKey(belegart)
+            Dim cKey = collectionKey(man, belegart)
 
             If _belegartenUserDefinedFieldsCache.ContainsKey(cKey) Then
                 Return _belegartenUserDefinedFieldsCache(cKey)
