@@ -106,6 +106,19 @@ Public Class IntegrationJobTests
         Assert.Throws(Of OfficeLineException)(Function() LagerIntegration.SubstractLagerPositionCollection(positionen, Position(101, "HL", 1, "CH-01", "SN-9")))
     End Sub
 
+    ' Batch collections (Extensions.ChargenEintragCollection): subtracting reduces the batch of that name (case
+    ' ignored); a batch the collection lacks is an error unless missing batches are ignored.
+    <Fact>
+    Public Sub ChargenEintraege_SubstructMissingBatch()
+        Dim chargen As New ChargenEintragCollection
+        chargen.Add(New ChargenEintrag With {.Charge = "CH-01", .Menge = 5})
+        Global.belnetor.OfficeLine.Integration.Extensions.ChargenEintragCollection.Substruct(chargen, New ChargenEintrag With {.Charge = "ch-01", .Menge = 2})
+        Assert.Equal(3D, chargen.Cast(Of ChargenEintrag)().Single().Menge)
+        Assert.Throws(Of ArgumentNullException)(Sub() Global.belnetor.OfficeLine.Integration.Extensions.ChargenEintragCollection.Substruct(chargen, New ChargenEintrag With {.Charge = "CH-02", .Menge = 1}))
+        Global.belnetor.OfficeLine.Integration.Extensions.ChargenEintragCollection.Substruct(chargen, New ChargenEintrag With {.Charge = "CH-02", .Menge = 1}, True, False)
+        Assert.Equal(3D, chargen.Cast(Of ChargenEintrag)().Single().Menge)
+    End Sub
+
     Private Shared Function Position(platz As Integer, kurz As String, menge As Decimal, charge As String, serienNr As String) As LagerPosition
         Dim pos As New LagerPosition With {.PlatzHandle = platz, .Kurzbezeichnung = kurz, .Menge = menge, .MengeBasis = menge}
         pos.ChargenCollection.Add(New ChargenEintrag With {.Charge = charge, .Menge = menge})

@@ -112,11 +112,12 @@ Namespace Extensions
             ' Batch names match ignoring case, as in Merge.
             Dim ch As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintrag = aChargen.FirstOrDefault(Function(x) x.Charge.ToUpper = charge.Charge.ToUpper)
 
-            ' A batch that aChargen does not contain leaves the collection unchanged.
+            ' A batch that aChargen does not contain throws, unless ignoreNotExistingChargen is set;
+            ' then it leaves the collection unchanged.
             If ch Is Nothing Then
+                If Not ignoreNotExistingChargen Then Throw New ArgumentNullException(String.Format("Charge {0}", charge.Charge))
                 Exit Sub
             Else
-                If Not ignoreNotExistingChargen And ch Is Nothing Then Throw New ArgumentNullException(String.Format("Charge {0}", charge.Charge))
                 ' Unless negative quantities are allowed, taking more than is held throws before
                 ' anything is changed. Example: held 3, subtract 5 throws; with allowNegativeMenge
                 ' it leaves -2.
