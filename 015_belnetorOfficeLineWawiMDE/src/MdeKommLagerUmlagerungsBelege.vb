@@ -919,7 +919,7 @@ Public Class MdeKommLagerUmlagerungsBelege
                     ' The base quantity is converted with the article's LME factor and rounded to
                     ' the storage unit's decimal places, giving the MengeLager value of the same
                     ' move.
-                    dBestandLagerMenge = ArtikelMengen.Transform(dBestandMenge, rs.GetDecimal("UmrechnungsFaktorLME"), True, rs.GetInt16("DezimalstellenLager"), 0)
+                    dBestandLagerMenge = ArtikelMengen.Transform(dBestandMenge, rs.GetDecimal("UmrechnungsFaktorLME"), False, rs.GetInt16("DezimalstellenLager"), 0)
                 End If
 
                 If dBestandMenge > 0 Then

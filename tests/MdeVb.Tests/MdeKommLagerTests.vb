@@ -47,6 +47,28 @@ Public Class MdeKommLagerTests
                                                  "FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-UM' AND b.IstSollBeleg = -1"))
     End Sub
 
+    ''' <summary>The position carries the move in storage units too: with U-200 stocked in packs of 2 (KOMMI holds 2 packs),
+    ''' the 8 pieces still needed are 4 packs.</summary>
+    <Fact>
+    Public Sub Umlagerung_GivesTheMoveInStorageUnits()
+        Dim man = Open()
+        Scalar(man, "UPDATE ELBELORArtikel SET Lagermengeneinheit = 'Pak', UmrechnungsFaktorLME = 2 WHERE Mandant = 1 AND Artikelnummer = 'U-200'")
+        Using umlagerung As New MdeKommLagerUmlagerungsBelege()
+            Assert.True(umlagerung.Initialize(man, 7, New Message(), New ApplicationStateInfo()))
+            umlagerung.Quellbereich = "NACHSCHUB"
+            umlagerung.Zielbereich = "KOMMI"
+            umlagerung.Bedarfstermin = New Date(2026, 12, 22)
+            umlagerung.MdeBelegart = "C-UM"
+            umlagerung.Lagerbewegungsart = "LU"
+            Assert.True(umlagerung.Validate())
+            umlagerung.Prepare()
+            umlagerung.Execute()
+            Assert.Equal(0, umlagerung.Errors.NumberOfErrors)
+        End Using
+        Assert.Equal("U-200|8|4|3", Scalar(man, "SELECT p.Artikelnummer || '|' || CAST(p.MengeBasis AS INTEGER) || '|' || CAST(p.Menge AS INTEGER) || '|' || p.MengeArt " &
+                                               "FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-UM' AND b.IstSollBeleg = -1"))
+    End Sub
+
     ''' <summary>Source and target area must differ.</summary>
     <Fact>
     Public Sub Umlagerung_RefusesTheSameAreaAsSourceAndTarget()
