@@ -42,8 +42,9 @@ namespace belnetor.Sage100.Wawi.ChargenXML.Jobs
         private static readonly HttpClient MyHttpClient = new HttpClient();
         private static readonly RestClient MyRestClient = new RestClient("http://example.com");
 
-        private const string username = "myUserName";
-        private const string password = "myPassword";
+        // The portal account comes from the environment (settings of the machine the job runs on).
+        private static readonly string username = Environment.GetEnvironmentVariable("BELNETOR_CHARGENXML_UPLOAD_USER");
+        private static readonly string password = Environment.GetEnvironmentVariable("BELNETOR_CHARGENXML_UPLOAD_PASSWORD");
         #endregion
 
         #region Constructors
