@@ -32,6 +32,21 @@ namespace AbsatzplanKI.Tests
             }
         }
 
+        // AKI-01 for the articles selected in the list (mode Auswahl), given as "nr::id"; with the closing semicolon: the
+        // selection is taken and the ZIP is written.
+        [Fact]
+        public void AbsatzExport_SelectionEndingWithSemicolon()
+        {
+            using (var man = AkiDatabase.Open(out var blob))
+            {
+                var args = Export.Select(a => a == "_ExportFilterModus=1" ? "_ExportFilterModus=2" : a)
+                    .Concat(new[] { "$Me($IndexSelected).ArtikelnummerAuspraegungId=\"S-100::0\";" }).ToArray();
+                AkiDatabase.Macro(man, new MacroProcessAbsatzExport(), out var cancel, out var message, args);
+                Assert.False(cancel, message);
+                Assert.Single(Directory.GetFiles(Path.Combine(blob, "Data"), "aki-export.zip", SearchOption.AllDirectories));
+            }
+        }
+
         // AKI-02: importing a forecast file registers the import (new import number) and stops at the code's own check
         // when it bulk-copies the forecast rows: the stand-in connection is no SqlConnection.
         [Fact]

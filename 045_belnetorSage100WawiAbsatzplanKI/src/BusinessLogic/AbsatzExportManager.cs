@@ -192,8 +192,8 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
         }
 
         /// <summary>
-        /// Artikelauswahl has the form "nr::id";"nr::id"; quotes around each entry are stripped. An
-        /// entry without "::" or with a non-numeric id throws and aborts Prepare.
+        /// Artikelauswahl has the form "nr::id";"nr::id"; quotes around each entry are stripped and empty
+        /// entries skipped. An entry without "::" or with a non-numeric id throws and aborts Prepare.
         /// </summary>
         private void PrepareFilter(FilterItem filter)
         {
@@ -206,7 +206,7 @@ namespace belnetor.Sage100.Wawi.AbsatzplanKI.BusinessLogic
                 // alone.
                 if (String.IsNullOrWhiteSpace(filter.Artikelauswahl))
                     return;
-                string[] artsel = filter.Artikelauswahl.Split(sep1, StringSplitOptions.None);
+                string[] artsel = filter.Artikelauswahl.Split(sep1, StringSplitOptions.RemoveEmptyEntries);
                 foreach (string s in artsel)
                 {
                     string[] s2 = s.Trim('"').Split(sep2, StringSplitOptions.None);
