@@ -143,8 +143,8 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.Zubehoer
 
         /// <summary>
         /// For an accessory that already exists, the existing document line is updated in place
-        /// instead of a new line being created. The price is set before the quantity, so GetPreis
-        /// still sees the line's previous base quantity.
+        /// instead of a new line being created. The quantity is set before the price, so GetPreis
+        /// looks up the price for the new accessory quantity.
         /// </summary>
         private BelegPosition GetBelegPosition(ArtikelZubehoerItem artZubehoer, int ursprungshandle, string ursprungartikelnummer, decimal ursprungsmenge, decimal ursprungspreis, DateTime liefertermin)
         {
@@ -168,9 +168,9 @@ namespace belnetor.Sage100.Wawi.Belegsteuerung.Zubehoer
             {
                 zubehoerPosition = _beleg.Positionen.FirstOrDefault(p => p.Artikelnummer == artZubehoer.Zubehoernummer && p.AuspraegungsHandle == artZubehoer.ZubehoerAuspraegungID.GetValueOrDefault() && p.VKUrsprungsHandle == ursprungshandle);
             }
+            zubehoerPosition.MengeBasis = artZubehoer.CalculateMenge(ursprungsmenge, ursprungspreis);
             zubehoerPosition.Einzelpreis = GetPreis(_beleg, zubehoerPosition, artZubehoer);
             zubehoerPosition.IstEinzelpreisManuell = false;
-            zubehoerPosition.MengeBasis = artZubehoer.CalculateMenge(ursprungsmenge, ursprungspreis);
             zubehoerPosition.RefreshMenge();
 
             // Marks the accessory line itself so that Validate does not process it as an origin
