@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Diagnostics.CodeAnalysis;
+using System.Linq;
 using Dapper;
 using belnetor.Shared;
 using belnetor.Shared.Data;
@@ -410,6 +411,10 @@ namespace belnetor.Mde
         /// </summary>
         public void UpdateKeys()
         {
+            // Each position's pictures, taken by its keys before any of them change, so they follow
+            // the position when it is renumbered below; a position without an id has none yet.
+            var positionenBilder = PositionenFlattern().Select(p => p.MdeBelPosID == 0 ? new List<MdeBelegBild>() : p.Bilder).ToList();
+
             // Eigenschaften
             foreach (var e in Eigenschaften)
             {
@@ -450,6 +455,7 @@ namespace belnetor.Mde
                 posId++;
                 pos.Mandant = Mandant;
                 pos.MdeBelPosID = posId;
+                positionenBilder[posId - 1].ForEach(b => b.MdeBelPosID = posId);
                 // PosIndex always equals MdeBelPosID after this method.
                 pos.PosIndex = posId;
                 pos.MdeBelID = MdeBelID;

@@ -390,7 +390,8 @@ namespace belnetor.Mde
             }
 
             // Bilder is filtered from the parent using the current keys, so only images whose keys
-            // already match are updated here.
+            // already match are updated here; the document's UpdateKeys gives a renumbered
+            // position's images its new id first.
             foreach (var b in Bilder)
             {
                 b.Mandant = Mandant;

@@ -32,6 +32,29 @@ namespace Mde.Tests
             }
         }
 
+        // MDE-01: a document whose first line was removed on the device is archived with its lines numbered anew;
+        // the picture of the remaining line goes with it (line 2 becomes line 1, its picture too).
+        [Fact]
+        public void Delete_Archiv_RenumberedPositionKeepsItsPicture()
+        {
+            var file = MdeDatabase.NewFile();
+            using (var man = MdeDatabase.Open(file))
+            {
+                foreach (var table in new[] { "abaMdeBelegePositionen", "abaMdeBelegePositionenReferenz", "abaMdeBelegePositionenReferenzCh", "abaMdeBelegePositionenLadungstraeger" })
+                    MdeDatabase.Scalar(man, "DELETE FROM " + table + " WHERE MdeBelID = " + Wareneingang + " AND MdeBelPosID = 1");
+                MdeDatabase.Scalar(man, "INSERT INTO abaMdeBelegeBilder (Mandant, MachineID, SessionID, MdeBelID, MdeBelPosID, Bild, BildTyp, BildText) " +
+                    "VALUES (1, 'MDE01', 7, " + Wareneingang + ", 2, X'89504E47', 0, 'Typenschild')");
+            }
+            Assert.Equal(0, RenlarexHost.Program.Main(new[] { "--db", file, "invoke", "belnetor.Mde.MdeBelegeData.Delete", "1", "7", "MDE01", Wareneingang.ToString(), "Archiv" }));
+            using (var man = MdeDatabase.Open(file))
+            {
+                var archiv = MdeBelegeData.Get(man.MainDevice.RealConnection, null, 1, 7, "MDE01", Wareneingang, TableMode.Archiv);
+                var position = Assert.Single(archiv.Positionen);
+                Assert.Equal(1, position.MdeBelPosID);
+                Assert.Equal("Typenschild", Assert.Single(position.Bilder).BildText);
+            }
+        }
+
         // MDE-01: saving a read document again replaces its picture and position carrier rows instead of adding a
         // second copy; two references of one position to the same target position, told apart by their sub-position,
         // keep their own ERP position and processed quantity when written back.
