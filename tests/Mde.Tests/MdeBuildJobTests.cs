@@ -56,6 +56,22 @@ namespace Mde.Tests
             }
         }
 
+        // MDE-07: a batch of time feedbacks is shared out over the operation lines of its production orders that the
+        // scanned workplace names; a line without a workplace of its own takes its operation's default workplace.
+        [Fact]
+        public void RueckmeldungVerteiler_LineWithoutWorkplace_MatchedByOperationDefault()
+        {
+            using (var man = MdeDatabase.Open())
+            {
+                MdeDatabase.Scalar(man, "INSERT INTO ELBELORPpsFaBelege (Mandant, BelID, Fertigungmenge, Sollstarttermin, Aktiv) VALUES (1, 7301, 10, '2026-12-18', -1)");
+                MdeDatabase.Scalar(man, "INSERT INTO ELBELORPpsFaBelegePositionen (Mandant, BelID, BelPosID, RessourceTyp, RessourceNummer, SollStueckzeit, Aktiv) VALUES (1, 7301, 1, 'AG', 'SAEGEN', 60, -1)");
+                MdeDatabase.Scalar(man, "INSERT INTO ELBELORPpsArbeitsgaenge (Mandant, Arbeitsgangnummer, DefaultRessourceTyp, DefaultRessourceNummer) VALUES (1, 'SAEGEN', 1, 'AP-S1')");
+                var zeile = Assert.Single(belnetor.Sage100.Wawi.Mde.BuildPpsData.GetMdeRueckmeldungVerteiler(man, new[] { 7301 }, new[] { "AP-S1" }));
+                Assert.Equal(1, zeile.BelPosId);
+                Assert.Equal("AP-S1", zeile.RessourceNummerAg);
+            }
+        }
+
         // MDE-13: the take-over of count list 3 is vetoed (garritix BeforeInventurUebernahme, 140) while an MDE count
         // document addressed to it is unprocessed; once it is processed the take-over goes ahead, and writing the list
         // to the history (WawiInventurHistorieAfterInsert, 500) drops the MDE count data of a list not counted permanently.
