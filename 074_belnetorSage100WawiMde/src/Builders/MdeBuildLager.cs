@@ -140,10 +140,10 @@ namespace belnetor.Sage100.Wawi.Mde.Builders
                 }
                 else
                 {
-                    // Without merging, the same-location transfer flag is the negation of
-                    // OnlineKommissionierung. In merge mode the flag value is passed as is.
+                    // Without merging, one booking per reference; as in merge mode, the
+                    // same-location transfer flag is the OnlineKommissionierung value.
                     foreach (var posRef in VorbereiteterBeleg.Positionen.Where(p => p.PosType == MdePositionsType.Artikelnummer).SelectMany(p => p.Referenzen))
-                        PrepareLagerplatzBuchung(new MdeBelegPositionReferenz[] { posRef }, !posRef.Parent.GetParameter<bool>("OnlineKommissionierung"));
+                        PrepareLagerplatzBuchung(new MdeBelegPositionReferenz[] { posRef }, posRef.Parent.GetParameter<bool>("OnlineKommissionierung"));
                 }
             }
             catch (Exception ex)
