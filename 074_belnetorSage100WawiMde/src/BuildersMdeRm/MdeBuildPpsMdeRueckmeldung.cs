@@ -495,14 +495,26 @@ namespace belnetor.Sage100.Wawi.Mde.BuildersMdeRm
                 }
             }
 
-            // Only the setup totals are written, from both the setup and the operating paths,
-            // using the separate workplace and employee hours.
-            rueckmeldung.ArbeitsplatzKostenRuestenGesamtIst =
-                Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m1, rueckmeldung.ArbeitsplatzKostenRuestenIst) *
-                rueckmeldung.ArbeitsplatzanteilFaktor;
-            rueckmeldung.LohnKostenRuestenGesamtIst =
-                Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m2, rueckmeldung.LohnKostenRuestenIst) *
-                rueckmeldung.LohnanteilFaktor;
+            // The setup or operating totals are written, as the posting is setup or not, using the
+            // separate workplace and employee hours.
+            if (rueckmeldung.IstRuesten)
+            {
+                rueckmeldung.ArbeitsplatzKostenRuestenGesamtIst =
+                    Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m1, rueckmeldung.ArbeitsplatzKostenRuestenIst) *
+                    rueckmeldung.ArbeitsplatzanteilFaktor;
+                rueckmeldung.LohnKostenRuestenGesamtIst =
+                    Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m2, rueckmeldung.LohnKostenRuestenIst) *
+                    rueckmeldung.LohnanteilFaktor;
+            }
+            else
+            {
+                rueckmeldung.ArbeitsplatzKostenBetriebGesamtIst =
+                    Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m1, rueckmeldung.ArbeitsplatzKostenBetriebIst) *
+                    rueckmeldung.ArbeitsplatzanteilFaktor;
+                rueckmeldung.LohnKostenBetriebGesamtIst =
+                    Renlarex.OfficeLine.Pps.Tool.BasicFunctions.RessourceGesamtPreis(m2, rueckmeldung.LohnKostenBetriebIst) *
+                    rueckmeldung.LohnanteilFaktor;
+            }
         }
 
         /// <summary>
