@@ -113,15 +113,16 @@ namespace belnetor.RENROZO.Paletten
 
 
         /// <summary>
-        /// Only 18-digit codes are accepted. The pallet ID is read from the digits just before the
-        /// check digit, and the length of the ID format property (default 8) gives how many.
+        /// The code is read as 18 digits: the leading zeros that the number drops (reserve digit 0)
+        /// are put back, and a longer code is refused. The pallet ID is read from the digits just
+        /// before the check digit, and the length of the ID format property (default 8) gives how many.
         /// </summary>
         public static int Versandeinheit2PalId(IDbConnection conn, IDbTransaction trans, short manId, long versandeinheit)
         {
             var idFormat = MandantPropertyManager.GetValue(conn, trans, manId, (int)MandantPropertiesPalettierung.MAN_PROP_NVE_ID_FORMAT, "00000000");
             var palIdLength = idFormat.Length;
 
-            var vll = versandeinheit.ToString();
+            var vll = versandeinheit.ToString().PadLeft(NveLength, '0');
             if (vll.Length != NveLength) throw new ArgumentException($"Invalid versandeinheit: {versandeinheit}.");
             // For "34012345005000123" plus its check digit, with length 8, this takes "05000123",
             // i.e. 5000123, matching the palId that PaletteId2Versandeinheit put in.

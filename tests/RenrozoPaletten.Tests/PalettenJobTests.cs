@@ -43,6 +43,22 @@ namespace RenrozoPaletten.Tests
                 "select e.EventTyp from abaTrackingEvent e join abaTrackingPaletten t on t.TrackingID = e.TrackingID where t.Versandeinheit = @ve and t.Belegjahr = @bj", p));
         }
 
+        // RNZ-07: with SSCC reserve digit 0 the new pallet's code is 0 4012345 000000001 6; as a number it keeps 17 digits,
+        // and the pallet is made and written with pallet id 1 all the same.
+        [Fact]
+        public void PaletteAnlegen_Reserveziffer0()
+        {
+            var man = PalDatabase.Open();
+            man.MainDevice.Execute("update ELBELORMandanten set Wert = '0' where Mandant = 1 and Eigenschaft = 250203938");
+            var pm = new PalettenManager(man, new BehaviorConfig());
+            var pal = NeuePalette(man, pm, 24);
+            pm.Execute();
+
+            Assert.Equal(40123450000000016, pal.Versandeinheit);
+            Assert.Equal(1, pal.PalID);
+            Assert.Equal(1, man.MainDevice.ExecuteScalar<int>("select PalID from abaPaletten where Versandeinheit = 40123450000000016", null));
+        }
+
         // RNZ-07, RNZ-08: 10 of the 40 pieces of batch C1 are split off the pallet in stock onto a new pallet (picking
         // into a pallet); Execute writes both pallets with their batch quantities.
         [Fact]
