@@ -170,6 +170,22 @@ namespace Reservierungen.Tests
             }
         }
 
+        // RES-01: the reservations a sales document was loaded with stay as loaded when the line's working reservations are
+        // edited (CH-1 6 -> 2).
+        [Fact]
+        public void VkBelegLoad_LoadedReservationsKeptWhenEdited()
+        {
+            using (var man = HostSession.Open(NewGxDatabase()))
+            {
+                var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Erfassungsart.Verkauf);
+                Assert.True(beleg.Load(1));
+                ReservierungDataAbf.Load(man, beleg);
+                var pos = beleg.Positionen.First(p => p.Artikelnummer == "A-100");
+                ReservierungDataAbf.GetAbf(man, pos).First(r => r.Charge == "CH-1").MengeLager = 2;
+                Assert.Equal(6m, belnetor.Sage100.Integration.Reservierung.Helper.ReservierungsFunctions.GetReservierungenAbf(pos, true).First(r => r.Charge == "CH-1").MengeLager);
+            }
+        }
+
         // RES-04: the document proxy loaded (host id 167) gives every position its reservations and their info list.
         [Fact]
         public void ProxyVerkaufsBelegLoad_FillsInfoList()

@@ -227,7 +227,7 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
                 //Setze BelPosReservierungen auf Beleg-Position
                 ReservierungsFunctions.SetReservierungenAbf(pos, resList, false);
                 //Setze BelPosReservierungenClone auf Beleg-Position
-                ReservierungsFunctions.SetReservierungenAbf(pos, resList, true);
+                ReservierungsFunctions.SetReservierungenAbf(pos, resList.Clone(), true);
             }
             return reservierungen;
         }
