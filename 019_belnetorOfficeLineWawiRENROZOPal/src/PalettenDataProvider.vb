@@ -2958,7 +2958,7 @@ Public Class PalettenDataProvider
             If mengeRest <= 0 Then Exit For
             ' Pulls whole stock items until the rest is covered. With 20 open and items of 15
             ' and 10, it takes 15 and then 5.
-            Dim la As LagerPosition = IIf(mengeRest > mp.MengeBasis, mp.Pull(mp.MengeBasis).ToLagerPosition, mp.Pull(mengeRest).ToLagerPosition)
+            Dim la As LagerPosition = If(mengeRest > mp.MengeBasis, mp.Pull(mp.MengeBasis).ToLagerPosition, mp.Pull(mengeRest).ToLagerPosition)
             rm.Lagerplaetze.Merge(la)
             mengeRest -= la.MengeBasis
         Next

@@ -89,6 +89,32 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' Batch article PA-200 (batches with stock, Chargenpflicht 3): 40 pieces of batch CH-1 on bin 1001 of store PA.
+    Private Shared Sub SeedBatchStock(man As Renlarex.OfficeLine.Engine.Mandant)
+        Execute(man, "INSERT INTO ELBELORLagerorte (Lagerkennung, Mandant, Bezeichnung) VALUES ('PA', 1, 'Paletten')")
+        Execute(man, "INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, Lagerfuehrung, DezimalstellenBasis, Chargenpflicht) VALUES ('PA-200', 1, 'Schnittkäse', 'PA-200', 'Stk', 'Stk', 'Stk', -1, 0, 3)")
+        Execute(man, "INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID) VALUES ('PA-200', 1, 0)")
+        Execute(man, "INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 1002, 1001, 'PA-200', 0, 40)")
+        Execute(man, "INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge) VALUES (1, 'PA-200', 0, 'CH-1')")
+        Execute(man, "INSERT INTO ELBELORLagerplatzbestaendeChargen (Mandant, BestandsID, Charge, Menge) VALUES (1, 1002, 'CH-1', 40)")
+    End Sub
+
+    ' VPAL-01: a finished-goods feedback (type 6) of 10 pieces of a batch article takes its 10 pieces of batch CH-1 from the
+    ' stock of 40 on bin 1001.
+    <Fact>
+    Public Sub FinishFeedbackTakesBatchFromStock()
+        Using man = OpenDb()
+            SeedBatchStock(man)
+            Dim rm As New Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung With {.RueckmeldungTyp = 6, .Artikelnummer = "PA-200", .Menge = 10}
+            PalettenDataProvider.FillRueckmeldung(man, rm)
+            Dim platz = Assert.Single(rm.Lagerplaetze)
+            Assert.Equal(1001, platz.PlatzHandle)
+            Dim charge = Assert.Single(platz.ChargenCollection)
+            Assert.Equal("CH-1", charge.Charge)
+            Assert.Equal(10D, charge.Menge)
+        End Using
+    End Sub
+
     ' VPAL-02: an imported pallet is created in stock with its position, released, and tracked as an import.
     <Fact>
     Public Sub ImportCreatesPalletInStock()
