@@ -2959,6 +2959,8 @@ Public Class PalettenDataProvider
             ' Pulls whole stock items until the rest is covered. With 20 open and items of 15
             ' and 10, it takes 15 and then 5.
             Dim la As LagerPosition = If(mengeRest > mp.MengeBasis, mp.Pull(mp.MengeBasis).ToLagerPosition, mp.Pull(mengeRest).ToLagerPosition)
+            ' ToLagerPosition sets MengeBasis only; the feedback unit's Menge is what FillRueckmeldungRestmenge counts as assigned.
+            la.Menge = umrechner.GetMenge(la.MengeBasis, belnetor.Shared.FromSage.ArtikelMengenart.Lagerbewegung, False)
             rm.Lagerplaetze.Merge(la)
             mengeRest -= la.MengeBasis
         Next

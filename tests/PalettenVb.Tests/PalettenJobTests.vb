@@ -115,6 +115,21 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-01: a finished-goods feedback of 50 pieces with 40 of batch CH-1 in stock keeps its 50 pieces: the batch's 40 and
+    ' the 10 left open, not the 50 again on top of the batch.
+    <Fact>
+    Public Sub FinishFeedbackBeyondStockKeepsReportedQuantity()
+        Using man = OpenDb()
+            SeedBatchStock(man)
+            Dim rm As New Renlarex.OfficeLine.Pps.RueckmeldungEngine.Rueckmeldung With {.RueckmeldungTyp = 6, .Artikelnummer = "PA-200", .Menge = 50}
+            PalettenDataProvider.FillRueckmeldung(man, rm)
+            Dim platz = Assert.Single(rm.Lagerplaetze)
+            Assert.Equal(40D, Assert.Single(platz.ChargenCollection).Menge)
+            Assert.Equal(50D, platz.Menge)
+            Assert.Equal(50D, platz.MengeBasis)
+        End Using
+    End Sub
+
     ' VPAL-02: an imported pallet is created in stock with its position, released, and tracked as an import.
     <Fact>
     Public Sub ImportCreatesPalletInStock()
