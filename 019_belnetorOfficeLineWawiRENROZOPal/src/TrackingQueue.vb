@@ -18,10 +18,11 @@ Public Class TrackingQueue
     Public MachineId As String
 
     ''' <summary>
-    ''' Overloads the base Enqueue. The item goes to the end, so events are handled in the order
-    ''' they were added.
+    ''' Overloads the base Enqueue. The item is parsed with the company and this queue's causer,
+    ''' then goes to the end, so events are handled in the order they were added.
     ''' </summary>
     Public Sub enqueue(ByVal man As Mandant, ByVal item As TrackingEvent)
+        item.Parse(man, VerursacherTyp, VerursacherTypDetaliert, VerursacherId, MachineId)
         MyBase.Enqueue(item)
 
     End Sub

@@ -200,6 +200,26 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-04: an event queued for pallet 1001 carries the company, the user and the queue's causer (transfer PAU, id 7,
+    ' machine M1) from the moment it is queued.
+    <Fact>
+    Public Sub QueuedEventCarriesCompanyUserAndCauser()
+        Using man = OpenDb()
+            Dim lager As New PalettenManagerLager(man, Nothing, TrackingEventType.Lagerbuchung, "", 0, "", True)
+            Dim pal = lager.GetPalette("1001", 2026S)
+            Dim queue As New TrackingQueue With {.VerursacherTyp = TrackingEventType.Lagerbuchung, .VerursacherTypDetaliert = "PAU", .VerursacherId = 7, .MachineId = "M1"}
+            Dim evt As New TrackingEvent(False) With {.Palette = pal}
+            queue.enqueue(man, evt)
+            Assert.Equal(1S, evt.MandantId)
+            Assert.Equal("sa", evt.Benutzer)
+            Assert.Equal(pal.Versandeinheit, evt.Versandeinheit)
+            Assert.Equal(TrackingEventType.Lagerbuchung, evt.VerursacherTyp)
+            Assert.Equal("PAU", evt.VerursacherTypDetaliert)
+            Assert.Equal(7L, evt.VerursacherHauptId)
+            Assert.Equal("M1", evt.VerursacherMaschineId)
+        End Using
+    End Sub
+
     ' VPAL-04: saving pallet 1001 of company 1 leaves the batch, serial number and package rows of company 2 under the
     ' same shipping unit, year and position as they are.
     <Fact>
