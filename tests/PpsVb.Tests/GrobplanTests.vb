@@ -33,6 +33,29 @@ Public Class GrobplanTests
         End Using
     End Sub
 
+    ' VPPS-07: the plan lists its work places and each work place's articles in key order. FA 1004 (4 x P-100) at AP2 of
+    ' packing line L0 loads AP2 first, and FA 1003 (5 x M-200) at AP1 loads M-200 after P-100; the plan holds AP1 (M-200,
+    ' P-100), then AP2.
+    <Fact>
+    Public Sub PlanListsWorkPlacesAndArticlesInKeyOrder()
+        Using man = Open(_file)
+            Execute(man, "INSERT INTO ELBELORPpsArbeitsplaetze (Arbeitsplatznummer, Mandant, Bezeichnung1, Matchcode, Aktiv, Pausenabzug, KostensatzRuesten, KostensatzBetrieb, USER_Verpackungslinie, USER_IstAnzeigeGrobplanZulaessig, USER_Kapazitaet) VALUES ('AP2', 1, 'Verpackung', 'VERPACKUNG', -1, 0, 40, 60, 'L0', -1, 40)")
+            Execute(man, "INSERT INTO abaPpsGrobplanKonfigurationAnzeige (Mandant, UserName, Arbeitsplatznummer, Verpackungslinie, AnzeigeGrobplan, AnzeigeGrundproduktion) VALUES (1, 'sa', 'AP2', 'L0', -1, -1)")
+            Execute(man, "UPDATE ELBELORArtikel SET USER_VPVKUmrechnung = 5 WHERE Mandant = 1 AND Artikelnummer = 'M-200'")
+            Execute(man, "INSERT INTO ELBELORPpsFaBelege (BelID, Mandant, StrukturID, Belegjahr, Belegnummer, Artikelnummer, Bezeichnung1, Matchcode, Sollmenge, Fertigungmenge, Istmenge, Sollstarttermin, Sollendtermin, IstBegonnen, IstBeendet, AuspraegungID, PlatzID, Fertigungsart, Aktiv, IstEingelastet, Projekt, USER_Reihenfolge) " &
+                         "VALUES (1003, 1, 0, 2026, 1003, 'M-200', 'Material', 'MATERIAL', 5, 5, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 1, 'EF', -1, 0, '', 3), " &
+                         "(1004, 1, 0, 2026, 1004, 'P-100', 'Produkt', 'PRODUKT', 4, 4, 0, '2026-12-18', '2026-12-22', 0, 0, 0, 2, 'EF', -1, 0, '', 1)")
+            Execute(man, "INSERT INTO ELBELORPpsFaBelegePositionen (BelPosID, BelID, Mandant, Position, RessourceTyp, RessourceNummer, RessourceNummerAg, Matchcode, Menge, Sollmenge, Fertigungmenge, Istmenge, AuspraegungID, Aktiv) " &
+                         "VALUES (5001, 1003, 1, 1, 'AG', 'MONT', 'AP1', 'MONTAGE', 1, 5, 5, 0, 0, -1), (5002, 1004, 1, 1, 'AG', 'VERP', 'AP2', 'VERPACKUNG', 1, 4, 4, 0, 0, -1)")
+            Dim manager As New GrobplanManager(man, 202651)
+            manager.InitializeGrobplanCollection()
+            Assert.Equal(0, manager.Errors.Count)
+            Dim aps = manager.GrobplanApCollection.Cast(Of Entity.Grobplan.GrobplanAp)().ToList()
+            Assert.Equal({"AP1", "AP2"}, aps.Select(Function(a) a.Arbeitsplatz))
+            Assert.Equal({"M-200", "P-100"}, aps(0).GrobplanApArtikelCollection.Cast(Of Entity.Grobplan.GrobplanApArtikel)().Select(Function(a) a.Artikelnummer))
+        End Using
+    End Sub
+
     ' VPPS-07: planned in the stock unit (250207827 = 3) of an article with 5 base units to a carton, the plan shows the
     ' orders' stock quantities as they are: 15 cartons.
     <Fact>

@@ -558,8 +558,14 @@ Namespace DataAccess
     End Sub
 
     Private Shared Sub Sort(ByVal grobPlanApCollection As GrobplanApCollection)
-      For Each ap In grobPlanApCollection.AsQueryable.OrderBy(Function(grobplanAp) grobplanAp.CollectionKey)
-        ap.GrobplanApArtikelCollection.AsQueryable.OrderBy(Function(grobplanApArtikel) grobplanApArtikel.CollectionKey)
+      ' Each item is taken out and added again in key order, so the collections end up in that order.
+      For Each ap In grobPlanApCollection.AsQueryable.OrderBy(Function(grobplanAp) grobplanAp.CollectionKey).ToList
+        grobPlanApCollection.Remove(ap)
+        grobPlanApCollection.Add(ap)
+        For Each artikel In ap.GrobplanApArtikelCollection.AsQueryable.OrderBy(Function(grobplanApArtikel) grobplanApArtikel.CollectionKey).ToList
+          ap.GrobplanApArtikelCollection.Remove(artikel)
+          ap.GrobplanApArtikelCollection.Add(artikel)
+        Next
       Next
     End Sub
 
