@@ -1,6 +1,8 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using belnetor.Sage100.Wawi.Zusatzkosten.Entities.BelegZuordnung;
 using Dapper;
 using RenlarexHost;
 using Renlarex.OfficeLine.Shared.Customizing;
@@ -50,6 +52,17 @@ namespace Zusatzkosten.Tests
             Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsInsertFaBelegeToErfassung", "_FilterErfassungsID=5", "_FilterAuspraegungID=3"));
             using (var man = HostSession.Open(db))
                 Assert.Equal(new[] { 6001, 6002 }, man.MainDevice.RealConnection.Query<int>("SELECT BelID FROM abaTmpZusatzkostenBelegZrdngPps WHERE ErfassungsID = 5 ORDER BY BelID"));
+        }
+
+        // Stored costs of order 6001 (freight 10.00) merged into the session's line of the same key that has no amount yet:
+        // the line takes the amount over.
+        [Fact]
+        public void PpsMerge_AmountIntoLineWithoutAmount_TakesAmount()
+        {
+            var items = new List<BelegZuordnungPpsItem> { new BelegZuordnungPpsItem { Mandant = 1, ErfassungsId = 5, BelId = 6001, Kostenart = "FRACHT" } };
+            BelegZuordnungPpsItem.Merge(items, new BelegZuordnungPpsItem { Mandant = 1, ErfassungsId = 5, BelId = 6001, Kostenart = "FRACHT", BetragGebucht = 10m, BetragNeu = 10m });
+            Assert.Equal(10m, items.Single().BetragGebucht);
+            Assert.Equal(10m, items.Single().BetragNeu);
         }
     }
 }

@@ -78,12 +78,12 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities.BelegZuordnung
                 items.Add(otherItem.Clone());
             else
             {
-                // A null in otherItem is skipped, and a null target stays null. Example: 4.00 +
+                // A null in otherItem is skipped, and a null target counts as 0. Example: 4.00 +
                 // 1.25 gives 5.25.
                 if (otherItem.BetragGebucht.HasValue)
-                    item.BetragGebucht = item.BetragGebucht + otherItem.BetragGebucht;
+                    item.BetragGebucht = item.BetragGebucht.GetValueOrDefault() + otherItem.BetragGebucht;
                 if (otherItem.BetragNeu.HasValue)
-                    item.BetragNeu = item.BetragNeu + otherItem.BetragNeu;
+                    item.BetragNeu = item.BetragNeu.GetValueOrDefault() + otherItem.BetragNeu;
             }
         }
     }

@@ -85,12 +85,12 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Entities.BelegZuordnung
                 items.Add(otherItem.Clone());
             else
             {
-                // A null amount in otherItem leaves the target as it is. A null target stays null,
-                // because lifted decimal addition yields null. Example: 10.00 + 2.50 gives 12.50.
+                // A null amount in otherItem leaves the target as it is. A null target counts as 0,
+                // so the amount is taken over. Example: 10.00 + 2.50 gives 12.50.
                 if (otherItem.BetragGebucht.HasValue)
-                    item.BetragGebucht = item.BetragGebucht + otherItem.BetragGebucht;
+                    item.BetragGebucht = item.BetragGebucht.GetValueOrDefault() + otherItem.BetragGebucht;
                 if (otherItem.BetragNeu.HasValue)
-                    item.BetragNeu = item.BetragNeu + otherItem.BetragNeu;
+                    item.BetragNeu = item.BetragNeu.GetValueOrDefault() + otherItem.BetragNeu;
             }
         }
 
