@@ -141,6 +141,24 @@ namespace Zusatzkosten.Tests
             }
         }
 
+        // ZK-01 allocation by sales quantity: the position entered in its base unit (48 pieces, 12 to the sales unit) has a
+        // base of 4 sales units.
+        [Fact]
+        public void SplitCalculator_SalesQuantityOfBaseUnitPosition()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var pos = GoodsReceipt(man).Positionen.First();
+                pos.Mengenart = Renlarex.OfficeLine.Data.Entities.ArtikelMengenart.Basismengenart;
+                pos.UmrechnungsfaktorHandelME = 12m;
+                var art = belnetor.Sage100.Wawi.Zusatzkosten.DataAccess.ZusatzkostenArtItemData.Get(man, "FRACHT");
+                art.Umlageverfahren = belnetor.Sage100.Wawi.Zusatzkosten.ZkEnum.ZusatzkostenUmlageverfahren.UmlageNachMengeVerkauf;
+                var calc = new ZusatzkostenSplitCalculator(art);
+                calc.Initialize(man, pos, 0);
+                Assert.Equal(4m, calc.UmlageBasis);
+            }
+        }
+
         // ZK-03: deleting the document deletes its additional costs and their split (host runner, garritix BelegDelete).
         [Fact]
         public void BelegDelete_DeletesCostsAndSplit()

@@ -125,12 +125,12 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper
                 if (ZusatzkostenArt.Umlageverfahren == ZkEnum.ZusatzkostenUmlageverfahren.UmlageNachGewicht)
                     ArtikelGewicht = ArtikelData.GetArtikelGewicht(man, position.Artikelnummer, position.AuspraegungsHandle, false);
 
-                InitializeUmlageBasis(man, position);
-                InitializeUmlageBasisME(man, position);
                 MengeVkNks = position.MengeHandelNks;
                 // A conversion factor of 0 is treated as 1, so the later quantity conversion never
                 // multiplies by zero.
                 MengeVkUmrechnung = position.UmrechnungsfaktorHandelME == 0 ? 1 : position.UmrechnungsfaktorHandelME;
+                InitializeUmlageBasis(man, position);
+                InitializeUmlageBasisME(man, position);
                 // The rounding precision comes from the home currency (Eigenwährung), because
                 // every split amount is a BetragEW.
                 WaehrungNks = man.WaehrungsManager.GetEigenwaehrung(-1).Nachkommastellen;
