@@ -194,6 +194,18 @@ namespace Zusatzkosten.Tests
                 Assert.Equal(0, man.MainDevice.RealConnection.QueryFirst<int>("SELECT COUNT(*) FROM abaTmpZusatzkostenBelegZrdngChargen WHERE ErfassungsID = @sitzung", new { sitzung }));
         }
 
+        // ZK-07: inserting with a cost type filter gives the added batches that cost type.
+        [Fact]
+        public void BatchAssignmentSession_InsertWithCostType()
+        {
+            var db = NewDatabase();
+            Assert.Equal(0, Run(db, "garritix", "BelegServiceBeforeServiceCall", "BelID=2", "Erfassungsart=EK", "Position=1",
+                "ServiceCall=BelnetorZusatzkostenBelegzuordnungChargenPrepareBelegPositionErfassungSitzung"));
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungChargeInsertChargenToErfassung", "_FilterErfassungsID=1", "_FilterArtikelnummer=A-100", "_FilterKostenart=FRACHT"));
+            using (var man = HostSession.Open(db))
+                Assert.Equal(new[] { "FRACHT", "FRACHT" }, man.MainDevice.RealConnection.Query<string>("SELECT Kostenart FROM abaTmpZusatzkostenBelegZrdngChargen WHERE ErfassungsID = 1 ORDER BY Charge").ToArray());
+        }
+
         // ZK-09: the hand-over to the batch costs (050's BasicFunctions, found by name) recalculates the batches of the
         // goods receipt: purchase price plus (24.00 + 6.00) / 48 per unit.
         [Fact]

@@ -184,13 +184,14 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
         }
 
         /// <summary>
-        /// Adds the batches matching the filter to the session. Merge reconciles the query result
-        /// into the session list, and the merged list is saved.
+        /// Adds the batches matching the filter to the session, with the given cost type when one is
+        /// set. Merge reconciles the query result into the session list, and the merged list is saved.
         /// </summary>
-        public static void InsertBelegZuordnungChargen(Mandant man, int erfassungsId, string artikelnummer, int? auspraegungId, string chargeVon, string chargeBis, DateTime? verfallsdatumVon, DateTime? verfallsdatumBis, bool? chargeAktiv)
+        public static void InsertBelegZuordnungChargen(Mandant man, int erfassungsId, string artikelnummer, int? auspraegungId, string chargeVon, string chargeBis, DateTime? verfallsdatumVon, DateTime? verfallsdatumBis, bool? chargeAktiv, string kostenart)
         {
             var itemsSitzung = BelegZuordnungChargeData.GetSitzungItems(man, erfassungsId).ToList();
             var itemsAbfrage = BelegZuordnungChargeData.GetSelectedChargen(man, erfassungsId, artikelnummer, auspraegungId, chargeVon, chargeBis, verfallsdatumVon, verfallsdatumBis, chargeAktiv).ToList();
+            if (!string.IsNullOrEmpty(kostenart)) itemsAbfrage.ForEach(p => p.Kostenart = kostenart);
             BelegZuordnungChargeItem.Merge(itemsSitzung, itemsAbfrage);
             BelegZuordnungChargeData.Save(man, itemsSitzung);
         }

@@ -88,7 +88,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung
                 BelegZuordnungChargeData.DeleteEmptyBelegZuordnungChargen(this.Mandant, erfassungId);
 
                 // Aufruf von BelegZuordnungChargeHelper.InsertBelegZuordnungChargen aus ControlCenter plugin
-                BelegZuordnungChargeHelper.InsertBelegZuordnungChargen(Mandant, erfassungId, artikelnummer, auspraegung_id, filterChargeVon, filterChargeBis, filterVerfallsdatumVon, filterVerfallsdatumBis, filter_nur_aktive_chargen_beachten);
+                BelegZuordnungChargeHelper.InsertBelegZuordnungChargen(Mandant, erfassungId, artikelnummer, auspraegung_id, filterChargeVon, filterChargeBis, filterVerfallsdatumVon, filterVerfallsdatumBis, filter_nur_aktive_chargen_beachten, filterKostenart);
 
                 cancel = false;
                 cancelMessage = string.Empty;
