@@ -65,10 +65,14 @@ public class TCPIPHelper
 
                     bytearray = new byte[1024];
                     bytes = 0;
-                    // Polls every 100 ms with no upper limit; if the scale never answers, this
-                    // call does not return.
+                    // Polls every 100 ms until the connection's Timeout (10000 ms when that is zero
+                    // or negative) and then throws, as SendCommand(string) does.
+                    int timeout = _conn.Timeout > 0 ? _conn.Timeout : 10000;
+                    var waitWatch = System.Diagnostics.Stopwatch.StartNew();
                     while (!stream.DataAvailable)
                     {
+                        if (waitWatch.ElapsedMilliseconds >= timeout)
+                            throw new TimeoutException("Timeout.");
                         Thread.Sleep(100);
                         if (stream.DataAvailable)
                             bytes = stream.Read(bytearray, 0, 1024);

@@ -110,6 +110,19 @@ namespace Waage.Tests
         }
 
         [Fact]
+        public async System.Threading.Tasks.Task Send_with_notification_to_a_silent_scale_ends_at_the_connection_timeout()
+        {
+            using (var rig = new ScaleRig("rhewa", ScaleRig.Rhewa, 1m))
+            {
+                rig.Scale.Silent = true;
+                var helper = new TCPIPHelper(TCPIPConnection.FromConnectionString($"IPAddress=127.0.0.1;Port={rig.Scale.Port};Timeout=300"));
+                var send = System.Threading.Tasks.Task.Run(() => helper.SendCommandWithNotification("<FT>"));
+                Assert.Same(send, await System.Threading.Tasks.Task.WhenAny(send, System.Threading.Tasks.Task.Delay(5000)));
+                Assert.IsType<TimeoutException>(send.Exception?.InnerException);
+            }
+        }
+
+        [Fact]
         public void S7_reads_the_weight_over_its_two_ports_and_refuses_tare()
         {
             using (var rig = new ScaleRig("s7", ScaleRig.S7, 12.345m))
