@@ -109,6 +109,22 @@ namespace Pps.Tests
             }
         }
 
+        // 082: a new resource list variant 2 of P-100 takes its head from the article and its position from the bill of
+        // materials (3 x M-200).
+        [Fact]
+        public void Ressourcenliste_AusStueckliste()
+        {
+            using (var man = TestHost.Open(TestHost.NewFile(Seeds)))
+            {
+                man.MainDevice.Execute("insert into ELBELORArtikelStueckliste (Mandant, Stueckliste, Element, AuspraegungID, Menge, Sortierung) values (1, 'P-100', 'M-200', 0, 3, 1)");
+                belnetor.Sage100.Wawi.Pps.Data.RessourcenlistenData.InsertRessourcenkopf(man, "P-100", 0, 2);
+                belnetor.Sage100.Wawi.Pps.Data.RessourcenlistenData.InsertRessourcenposition(man, "P-100", 0, 2);
+                var position = PpsRessourcenProvider.GetRessourcen(man, "P-100", 0, "2").Single();
+                Assert.Equal("M-200", position.Ressourcenummer);
+                Assert.Equal(3m, position.Menge);
+            }
+        }
+
         // CORE-41: on a feedback update its user fields (the program's, class abaPpsRueckmeldung: capture type, batch id, and
         // the stored readjustment flag) are stored under the feedback's id; on deletion they go too.
         [Fact]

@@ -149,7 +149,7 @@ namespace belnetor.Sage100.Wawi.Pps.Data
 		{
 			try
 			{
-				string sql = "insert into ELBELORPpsRessourcenkopf(Mandant, Artikelnummer, Variante, AuspraegungId, Matchcode, Bezeichnung1, Bezeichnung2, Zeichnungsnummer) select Mandant, Artikelnummer, @Variante, @AuspraegungId, Matchcode, Bezeichnung1, Bezeichnung2, Zeichnungsnummer from ELBELORArtikel where Mandant = @Mandant and Artikelnummer = @Artikelnummer";
+				string sql = "insert into ELBELORPpsRessourcenPositionen(Mandant, Artikelnummer, Variante, AuspraegungIDKopf, Position, RessourceTyp, RessourceNummer, AuspraegungID, Menge) select Mandant, Stueckliste, @Variante, @AuspraegungId, Sortierung, 'MA', Element, AuspraegungID, Menge from ELBELORArtikelStueckliste where Mandant = @Mandant and Stueckliste = @Artikelnummer";
 				GenericDeviceDapper.Execute(mandant.MainDevice, sql, new
 				{
 					Mandant = mandant.Id,
