@@ -181,9 +181,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Jobs
                 ArtikelVariantItem auspraegung = null;
                 if (artikel == null)
                 {
-                    auspraegung = artikel.Varianten.FirstOrDefault(v => v.EANNummer == appI.Artikelnummer);
+                    auspraegung = conn.QueryWithUserFieldsFirstOrDefault<ArtikelVariantItem>("select * from ELBELORArtikelVarianten with (readuncommitted) where Mandant=@mandant and EANNummer=@ean", new { mandant, ean = appI.Artikelnummer }, trans);
                     if (auspraegung == null) { throw new ArgumentException(string.Format(Resources.ErrorInitArtikelOrEANNummerFailed, appItem.Artikelnummer)); }
-                    artikel = ArtikelData.Get(conn, trans, mandant, appI.Artikelnummer, true);
+                    artikel = ArtikelData.Get(conn, trans, mandant, auspraegung.Artikelnummer, true);
                 }
                 if (artikel == null) { throw new ArgumentException(string.Format(Resources.ErrorInitArtikelOrEANNummerFailed, appItem.Artikelnummer)); }
 

@@ -55,6 +55,20 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(-1, dev.ExecuteScalar<int>("select IstFehler from abaPalEtiApplikatorPaletten where ID = 2", null));
         }
 
+        // RNZ-31: a row that names the variant's EAN instead of the article number becomes a pallet of that article.
+        [Fact]
+        public void Applikator_EanStattArtikelnummer()
+        {
+            var man = PalDatabase.Open();
+            man.MainDevice.Execute("UPDATE ELBELORArtikelVarianten SET EANNummer = '4012345001007' WHERE Mandant = 1 AND Artikelnummer = 'K-100'", null);
+            ApplikatorPalette(man, "4012345001007");
+            man.MainDevice.Execute("INSERT INTO abaPalEtiApplikatorPalChargen (Versandeinheit, Charge, Verfallsdatum) VALUES (0, 'C9', '2027-01-10')", null);
+            new ApplicatorJob(man).Execute();
+
+            Assert.Equal(24m, man.MainDevice.ExecuteScalar<decimal>("select pp.MengeBasis from abaPalettenPos pp join abaPaletten p on p.Versandeinheit = pp.Versandeinheit "
+                + "where p.ProdAuftragNr = 5001 and p.MaschinenNr = '7' and pp.Artikelnummer = 'K-100'", null));
+        }
+
         // RNZ-35: the PPS processing ("FM") books the applicator's pallet as completion of order 5001: a feedback of type 6
         // for 24 K-100 with batch C9, the pallet in stock, scanned and counted as completed.
         [Fact]
