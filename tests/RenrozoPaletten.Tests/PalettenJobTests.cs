@@ -239,6 +239,15 @@ namespace RenrozoPaletten.Tests
             Assert.Equal(10m, dev.ExecuteScalar<decimal>("select c.Menge from abaTrackingPalettenPosChargen c join abaTrackingEvent e on e.TrackingID = c.TrackingID where e.EventHauptId = 5001 and e.LagerWirkung = -1", null));
         }
 
+        // RNZ-38: the release states a withdrawal may take come from property 250203975 (2: released and special release).
+        [Fact]
+        public void PpsRmConfig_FreigabeStatusAusEigenschaft()
+        {
+            var man = PalDatabase.Open();
+            man.MainDevice.Execute("INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203975, 0, 1, 'Freigabestatus Entnahme', '2', '*')", null);
+            Assert.Equal(new[] { FreigabeStatus.Freigegeben, FreigabeStatus.Sonderfreigabe }, belnetor.Sage100.Wawi.RENROZO.Paletten.Pps.PpsRmData.GetConfig(man).FreigabeStatus.ToArray());
+        }
+
         // RNZ-31: with label scans booked per workstation (250203929 = 4) the workstation's own row decides: 07 books at once,
         // 08 does not.
         [Fact]

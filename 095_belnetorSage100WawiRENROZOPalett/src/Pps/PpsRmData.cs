@@ -22,7 +22,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.Pps
             };
 
             // A value matching no case below leaves FreigabeStatus empty.
-            var toSelect = EnumConverter.Convert<FreigabeStatusZulaessig>(ConversionHelper.ToInt16(man.PropertyManager.GetValue(25020397)));
+            var toSelect = EnumConverter.Convert<FreigabeStatusZulaessig>(ConversionHelper.ToInt16(man.PropertyManager.GetValue(250203975)));
             switch (toSelect)
             {
                 // All also admits None and Gesperrt, not only the released states.

@@ -1,4 +1,4 @@
--- RNZ-38 pallet reservations: pallets are taken FIFO (property 250203959 = 1) from all released states (25020397 = 0);
+-- RNZ-38 pallet reservations: pallets are taken FIFO (property 250203959 = 1) from all released states (250203975 = 0);
 -- K-100 is a shipping-unit article (user field USER_IstPalettenArtikel);
 -- production order 5001 has reserved 10 pieces K-100 batch C1 of pallet 340123450000001014 (position 1) on bin 1.
 INSERT INTO ELBELORMandanten (Eigenschaft, Jahr, Mandant, Bezeichnung, Wert, PartnerId) VALUES (250203959, 0, 1, 'Paletten Entnahme', '1', '*')
