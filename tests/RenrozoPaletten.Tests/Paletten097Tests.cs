@@ -37,6 +37,22 @@ namespace RenrozoPaletten.Tests
             Assert.NotEqual(DataActionResultStatus.Ok, ds.GetItem(new DataActionRequest { Key = "340123450000009999|2026" }).Status);
         }
 
+        // RNZ-43: 40 -> 30 pieces saved on the master screen are tracked as removal of the loaded 40 and re-entry of 30.
+        [Fact]
+        public void PalettenStamm_SaveEntnahmeMitGeladenemStand()
+        {
+            var man = PalDatabase.Open();
+            var stamm = new PalettenStamm(man, 340123450000001014, 2026);
+            stamm.Load(true);
+            var menge = new belnetor.Shared.MengePositionItem { MengeBasis = 30, LagerPlatzId = 1 };
+            menge.Chargen.Add(new belnetor.Shared.ChargePositionItem { Charge = "C1", Menge = 30 });
+            stamm.Palette.Positionen[0].SetMenge(menge);
+            stamm.Save();
+            const string sql = "select pp.MengeBasis from abaTrackingPalettenPos pp join abaTrackingEvent e on e.TrackingID = pp.TrackingID where e.EventTyp = 14 and e.LagerWirkung = @w";
+            Assert.Equal(40m, man.MainDevice.ExecuteScalar<decimal>(sql, new { w = -1 }));
+            Assert.Equal(30m, man.MainDevice.ExecuteScalar<decimal>(sql, new { w = 1 }));
+        }
+
         // RNZ-44: delivery notes VLS carry load carriers; the capture dialog opens on the document's carriers.
         [Fact]
         public void LadungstraegerErfassung_BelegartUndDialog()

@@ -119,20 +119,20 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
 
             try
             {
-                // The editor and time are set before the comparison snapshot is cloned into the
-                // events, so both events carry them.
+                // The editor and time are set before the unit is cloned into the re-entry event,
+                // so that event carries them.
                 Palette.StatusBearbeiter = Mandant.Benutzer.Name;
                 Palette.StatusDatum = DateTime.Now;
 
                 Mandant.MainDevice.GenericConnection.BeginTransaction();
 
-                // Recalculated inside the transaction so the clones below hold the final
+                // Recalculated inside the transaction so the re-entry clone below holds the final
                 // quantities.
                 Palette.Calculate(true);
 
                 // A master-data change is tracked as a removal from the unit's storage place
                 // followed by a re-entry on that same place. The two events must be queued in this
-                // order. Both clone the unit after Calculate, so they carry the same state.
+                // order. The removal carries the loaded snapshot, the re-entry the unit as changed.
                 var trackingEventContainerBefore = new TrackingEventContainer(
                     Mandant,
                     Mandant.Benutzer.Name,
@@ -144,7 +144,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataServices
                     EventTyp = TrackingEventType.ChangePalette,
                     QuellLagerPlatzId = Palette.LagerplatzID,
                     ZielLagerPlatzId = Palette.LagerplatzID,
-                    Palette = Palette.Clone(true),
+                    Palette = PaletteOri.Clone(true),
                     LagerWirkung = PalLagerwirkung.Entnehmen
                 };
 
