@@ -4,6 +4,8 @@ using System.Linq;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Auswertungen;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.Charge;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.Macros.LiefBewertung;
+using belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Charge;
+using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Charge;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
@@ -64,6 +66,20 @@ namespace RenrozoChargen.Tests
             var prms = new NamedParameters();
             for (int i = 0; i < nameValue.Length; i += 2) prms.Add(new NamedParameter(nameValue[i], nameValue[i + 1]));
             return macro.Run(man, prms, out cancel, out message);
+        }
+
+        // A serial-number goods usage row of the batch screen comes back from the client with its production order,
+        // workstation and status.
+        [Fact]
+        public void SerienNrWareneinsatz_ContainerBackToItem()
+        {
+            var dc = ChargeSerienNrWareneinsatzInOutDataContainer.ToDataContainer(new ChargeSerienNrWareneinsatzItem
+                { Id = 4, FaBelId = 5001, Arbeitsplatznummer = "AP07", StatusBearbeiter = "sa", StatusDatum = new DateTime(2026, 12, 17) });
+            using (var man = RenrozoDatabase.Open())
+            {
+                var bo = dc.FromDataContainer(man);
+                Assert.Equal(((int?)5001, "AP07", "sa", (DateTime?)new DateTime(2026, 12, 17)), (bo.FaBelId, bo.Arbeitsplatznummer, bo.StatusBearbeiter, bo.StatusDatum));
+            }
         }
 
         // RNZ-22: the recipients of raw milk batch M-10/M1 (production 5001 made K-100 C1 and C2 from it) are written for the

@@ -161,10 +161,11 @@ namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.DataContainers.Char
                 if (dto.ContainsField("WEMatchcode")) bo.WEMatchcode = dto["WEMatchcode"].SafeConvertToString();
                 if (dto.ContainsField("WESeriennummer")) bo.WESeriennummer = dto["WESeriennummer"].SafeConvertToString();
                 if (dto.ContainsField("Bemerkungen")) bo.Bemerkungen = dto["Bemerkungen"].SafeConvertToString();
-                // FaBelId, Arbeitsplatznummer, StatusBearbeiter and StatusDatum are written by
-                // FillDtoWareneinsatz but not read back here, so they keep their previous item
-                // values.
                 if (dto.ContainsField("Datum")) bo.Datum = dto["Datum"].ToDateTime();
+                if (dto.ContainsField("FaBelId")) bo.FaBelId = dto.GetNullableInt32("FaBelId");
+                if (dto.ContainsField("Arbeitsplatznummer")) bo.Arbeitsplatznummer = dto["Arbeitsplatznummer"].SafeConvertToString();
+                if (dto.ContainsField("StatusBearbeiter")) bo.StatusBearbeiter = dto["StatusBearbeiter"].SafeConvertToString();
+                if (dto.ContainsField("StatusDatum")) bo.StatusDatum = dto["StatusDatum"].ToNullableDateTime();
                 if (dto.ContainsField("Source")) bo.Source = dto["Source"].SafeConvertToString();
                 if (dto.ContainsField("Herkunft")) bo.Herkunft = dto["Herkunft"].SafeConvertToString();
                 if (dto.ContainsField("abaFreigabeStatus")) bo.abaFreigabeStatus = dto["abaFreigabeStatus"].ToInt16(); 
