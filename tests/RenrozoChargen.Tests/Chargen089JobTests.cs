@@ -1,9 +1,12 @@
 using System;
 using System.IO;
+using System.Linq;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.ArtikelAnalysen;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Analysen;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Charge;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices;
+using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
 using Renlarex.Shared.RealTimeData.Common;
@@ -199,6 +202,22 @@ namespace RenrozoChargen.Tests
                 Run(man, new ChangeAnalysenMerkmal(), out cancel, out msg, "MerkmalID", "99");
                 Assert.True(cancel);
                 Assert.Contains("99", msg);
+            }
+        }
+
+        // The article's analysis screen (K-100): a yes/no characteristic with a group-code list (combo mode 2) shows its
+        // tolerances in the yes/no list fields.
+        [Fact]
+        public void ArtikelAnalysenMerkmale_YesNoComboTolerances()
+        {
+            using (var man = Open("UPDATE abaAnalysenMerkmale SET Type = 4, ComboBoxMode = 2 WHERE MerkmalID = 1"))
+            {
+                var ds = new ArtikelAnalysenMerkmaleMainArtikelDataService();
+                ds.Initialize(man);
+                var dc = ds.GetItem(new DataActionRequest { Key = "K-100|0" }).Data;
+                var row = ((DataContainerSet)dc.GetChild("Analysenmerkmale")).Single(r => Convert.ToInt32(r["MerkmalID"]) == 1);
+                Assert.Equal(5.0m, Convert.ToDecimal(row["ToleranzAbsolutMinNumBool_Cbo2"]));
+                Assert.Equal(5.4m, Convert.ToDecimal(row["ToleranzAbsolutMaxNumBool_Cbo2"]));
             }
         }
     }

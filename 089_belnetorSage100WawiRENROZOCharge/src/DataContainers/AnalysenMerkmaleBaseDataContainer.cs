@@ -195,8 +195,8 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers
 						case UserDefinedFieldTypEnum.Boolean:
 							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "IstwertNumBool_Cbo1" : "IstwertNumBool_Cbo2", bo.IstwertNum);
 							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "SollwertNumBool_Cbo1" : "SollwertNumBool_Cbo2", bo.SollwertNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinNumBool_Cbo1" : "ToleranzAbsolutMinNum_Cbo2", bo.ToleranzAbsolutMinNum);
-							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxNumBool_Cbo1" : "ToleranzAbsolutMaxNum_Cbo2", bo.ToleranzAbsolutMaxNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMinNumBool_Cbo1" : "ToleranzAbsolutMinNumBool_Cbo2", bo.ToleranzAbsolutMinNum);
+							Fill(bo.AnalysenMerkmal.ComboBoxMode.Value == ChargenAnalysenEnum.AnalysenComboboxModes.Custom ? "ToleranzAbsolutMaxNumBool_Cbo1" : "ToleranzAbsolutMaxNumBool_Cbo2", bo.ToleranzAbsolutMaxNum);
 							break;
 						// Every type other than date, text and boolean, including an unknown one,
 						// is treated as numeric.
