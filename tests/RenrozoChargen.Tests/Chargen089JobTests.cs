@@ -5,7 +5,11 @@ using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.ArtikelAnalysen;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Analysen;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.Charge;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Macros.KontoAnalysen;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataContainers;
 using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.DataServices;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.Representation;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Data;
+using belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.Entities;
 using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared.RealTimeData.MacroProcess;
@@ -218,6 +222,28 @@ namespace RenrozoChargen.Tests
                 var row = ((DataContainerSet)dc.GetChild("Analysenmerkmale")).Single(r => Convert.ToInt32(r["MerkmalID"]) == 1);
                 Assert.Equal(5.0m, Convert.ToDecimal(row["ToleranzAbsolutMinNumBool_Cbo2"]));
                 Assert.Equal(5.4m, Convert.ToDecimal(row["ToleranzAbsolutMaxNumBool_Cbo2"]));
+            }
+        }
+
+        // The rating grid of K-100's pH (floating point) keeps the numeric value and operator visible and hides the text and
+        // date values.
+        [Fact]
+        public void ArtikelAnalysenMerkmale_RatingFieldsOfNumericCharacteristic()
+        {
+            using (var man = Open())
+            {
+                var bewertung = ArtikelAnalysenMerkmaleBewertungenData.Get(man, "K-100", 0, 1).Single();
+                bewertung.Bag.StringValues["$uuid"] = Guid.NewGuid().ToString();
+                var item = new ArtikelAnalysenMerkmaleMainArtikelItem { Artikelnummer = "K-100" };
+                item.SelectedMerkmalBewertungen.Add(bewertung);
+                var dc = ArtikelAnalysenMerkmaleMainArtikelDataContainer.ToDataContainer(man, item);
+                dc.SelectedMerkmalBewertungen = (DataContainerSet<ArtikelAnalysenMerkmaleBewertungDataContainer>)(DataContainerSet)dc.GetChild("SelectedMerkmalBewertungen");
+                RepresentationHelperArtikelAnalysenMerkmale.SetRepresentationInformation(dc, item, true);
+                var hidden = dc.SelectedMerkmalBewertungen.Single().GetRepresentationInformation().HiddenFields.Split(',', ';', '|');
+                Assert.DoesNotContain("WertNum", hidden);
+                Assert.DoesNotContain("Operator", hidden);
+                Assert.Contains("WertText", hidden);
+                Assert.Contains("WertDate", hidden);
             }
         }
     }

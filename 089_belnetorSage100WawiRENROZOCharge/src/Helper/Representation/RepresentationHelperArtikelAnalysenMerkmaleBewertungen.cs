@@ -221,15 +221,13 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.Representatio
             {
                 dtoList.Add("Operator");
             }
-            else if (!typNotFound)
+            else if (!typNumeric)
             {
                 dtoList.Add("Operator");
             }
 
-            // For text-like types the numeric fields are hidden. Note that Operator is hidden too
-            // only when the type is not "not found", which is the opposite of what the branches
-            // above suggest; trace this before changing it.
-            if (!typNotFound)
+            // For every type but floating point the numeric fields and Operator are hidden.
+            if (!typNumeric)
             {
                 dtoList.Add("WertNum");
                 dtoList.Add("WertNum_Cbo1");
@@ -245,7 +243,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.ChargenAnalysen.RTD.Helper.Representatio
                 dtoList.Add("WertDate_Cbo1");
                 dtoList.Add("WertDate_Cbo2");
             }
-            if (!typNumeric)
+            if (!typNotFound)
             {
                 dtoList.Add("WertText");
                 dtoList.Add("WertText_Cbo1");
