@@ -87,7 +87,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe
 				if (string.IsNullOrWhiteSpace(quelle))
 					throw new ArgumentNullException("Quelle Datenherkunft (Sicht / Tabelle) in den MDE-Grundlagen nicht angegeben");
 			}
-			var freigabeEbene = (MdeBelegFreigabeEbene)ConversionHelper.ToInt16(man.PropertyManager.GetValue(250200458));
+			var freigabeEbene = (MdeBelegFreigabeEbene)ConversionHelper.ToInt16(man.PropertyManager.GetValue(250200473));
 			short lieferzeitraum = ConversionHelper.ToInt16(man.PropertyManager.GetValue(250200471));
 			// Production has no document type column or quantity. The planned start date stands in
 			// for the delivery date, and GetFilterClause filters on it too.

@@ -74,6 +74,24 @@ namespace MdeFreigabe.Tests
             }
         }
 
+        // TASK-05: production orders without a batch are grouped at the production release level (here by date), not at
+        // the sales one (here by document)
+        [Fact]
+        public void BelegfreigabePps_groups_at_the_production_release_level()
+        {
+            using (var man = Open())
+            {
+                var conn = man.MainDevice.ConnectionAdoNet.RealConnection;
+                conn.Execute("CREATE VIEW abavwMdeFreigabePpsEbene AS SELECT 1 AS Mandant, NULL AS BatchID, 7002 AS BelId, 1 AS BelPosId, 'PPS' AS MdeBelegkennzeichen, 'sa' AS MdeUserDestination, '2026-12-01' AS Sollstarttermin"
+                    + " UNION ALL SELECT 1, NULL, 7002, 2, 'PPS', 'sa', '2026-12-02'");
+                conn.Execute("INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert) VALUES (1, 250200458, 0, '*', '0'), (1, 250200473, 0, '*', '2')");
+
+                var keys = BelegfreigabeSage100Data.GetBelegeProduktion2Freigeben(man, "abavwMdeFreigabePpsEbene");
+
+                Assert.Equal(new[] { "7002::1", "7002::2" }, keys.Select(k => k.BelPosIdList).OrderBy(k => k));
+            }
+        }
+
         [Fact]
         public void VerarbeitungMdeBelege_posts_the_pending_document_with_its_builder_and_stores_the_refusal_on_it()
         {
