@@ -3,7 +3,9 @@ using System.IO;
 using System.Linq;
 using belnetor.Mde;
 using belnetor.Sage100.Wawi.Mde.Builders;
+using belnetor.Sage100.Wawi.Mde.RENROZO;
 using belnetor.Sage100.Wawi.Mde.RENROZO.Builders;
+using belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders;
 using RenlarexHost;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Shared;
@@ -88,6 +90,27 @@ namespace Mde.Tests
                 Assert.Contains("keine Lizenz", builder.Errors.GetDescriptionSummary());
                 Assert.Contains(builder.PreBuilders, p => p is belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders.PalettenManagerInitializer);
                 Assert.Null(builder.PalettenManager);
+            }
+        }
+
+        // MDE-27: the pallet composite of a master target position whose load carriers hold none of the pallet carrier type
+        // (Typ 0): the new target pallet is made and no missing carrier is read.
+        [Fact]
+        public void VerbundCreator_TargetWithoutPalletCarrier_MakesTargetPallet()
+        {
+            using (var man = MdeDatabase.Open(NewFile()))
+            {
+                var beleg = MdeBelegeData.Get(man.MainDevice.RealConnection, null, 1, 7, "MDE01", 2612180101, TableMode.Standard);
+                var builder = new MdeBuildLagerKorrekturPaletten();
+                builder.Initialize(man, 2026, beleg, new ApplicationStateInfo(), true);
+                builder.MdeBelegart.PalInPalWirkung = PalInPalWirkung.Erzeugen;
+                new PalettenManagerInitializer().Process(builder);
+                var ziel = builder.VorbereiteterBeleg.AddPosition();
+                ziel.PosType = MdePositionsType.MasterPalZielLBPos;
+                ziel.Ladungstraegers.Add(new MdeBelegPositionLadungstraeger { Ladungstraeger = "KARTON", Typ = 1, Anzahl = 1 });
+
+                Assert.IsNotType<NullReferenceException>(Record.Exception(() => new VerbundCreator().Process(builder)));
+                Assert.NotNull(ziel.Referenzen[0].Paletten[0].Palette());
             }
         }
 

@@ -217,9 +217,9 @@ namespace belnetor.Sage100.Wawi.Mde.RENROZO.PreBuilders
                     );
             }
 
-            // Find returns null when no carrier has type MdePaletten, and reading .Ladungstraeger
-            // would then throw.
-            if (pos.Ladungstraegers.Any())
+            // The pallet's carrier is set only when the position holds a carrier of the pallet
+            // carrier type.
+            if (pos.Ladungstraegers.Any(b => b.Typ == LadungstraegerTyp.Ladungstraeger))
                 mdeBuilder.PalettenManager.SetLadungstraeger(zielPalette, pos.Ladungstraegers.Find(b => b.Typ == LadungstraegerTyp.Ladungstraeger).Ladungstraeger);
 
             return zielPalette;
