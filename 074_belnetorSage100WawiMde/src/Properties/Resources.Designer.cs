@@ -242,7 +242,7 @@ namespace belnetor.Sage100.Wawi.Mde.Properties {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Position {0}} ist ungültig. {1}.
+        ///   Looks up a localized string similar to Position {0} ist ungültig. {1}.
         /// </summary>
         public static string MsgMdePositionPrefix {
             get {
