@@ -99,9 +99,8 @@ namespace belnetor.Sage100.Wawi.Mde.Jobs
                         mdeBeleg, 
                         TableMode.History);
 
-                    // Deletes from all table modes, so both live and any history copy under this
-                    // key are removed first, then only the saved history copy must survive; the
-                    // save above must stay before this call.
+                    // Deletes the live rows only (TableMode.All makes no copy first); the history
+                    // copy saved above stays.
                     MdeBelegeData.Delete(
                         Mandant.MainDevice.RealConnection(), 
                         Mandant.MainDevice.RealTransaction(),
