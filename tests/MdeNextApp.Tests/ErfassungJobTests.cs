@@ -36,6 +36,17 @@ namespace MdeNextApp.Tests
             fields.SubmitCommand.Execute(null);
         }
 
+        [Fact]
+        public void LeavingAFieldRunsTheUnfocusedCommandSetInCode()
+        {
+            var ran = false;
+            var field = new IconedEntry { UnfocusedCommand = new Command(() => ran = true) };
+            var entry = (IElementController)field.FindByName<MdeEntry>("entryElement");
+            entry.SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, true);
+            entry.SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, false);   // the person leaves the field
+            Assert.True(ran);
+        }
+
         static readonly byte[] Png = Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==");
 
         [Fact]

@@ -579,10 +579,10 @@ namespace belnetor.Mde.Next.Controls
             BindableProperty.Create("SubmitCommand", typeof(ICommand), typeof(IconedEntry), null);
 
         public static readonly BindableProperty UnfocusedCommandProperty =
-            BindableProperty.Create("TextChangedCommand", typeof(ICommand), typeof(IconedEntry), null);
+            BindableProperty.Create("UnfocusedCommand", typeof(ICommand), typeof(IconedEntry), null);
 
         public static readonly BindableProperty TextChangedCommandProperty =
-            BindableProperty.Create("UnfocusedCommand", typeof(ICommand), typeof(IconedEntry), null);
+            BindableProperty.Create("TextChangedCommand", typeof(ICommand), typeof(IconedEntry), null);
 
         public static readonly BindableProperty IsReadonlyProperty =
             BindableProperty.Create("IsReadonly", typeof(bool), typeof(IconedEntry), false, propertyChanged: OnIsReadonlyChanged);
