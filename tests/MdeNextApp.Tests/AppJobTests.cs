@@ -81,6 +81,19 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task SyncRequestedWhileOneRunsIsRefusedUntilItEnds()
+        {
+            var sync = new belnetor.Mde.Next.Services.DbSyncService(null);
+            var first = sync.SynchDatabase();
+            await sync.SynchDatabase();   // refused: the first still runs
+            var third = sync.SynchDatabase();
+            var thirdRefused = third.IsCompleted;
+            await first;
+            await third;
+            Assert.True(thirdRefused);
+        }
+
+        [Fact]
         public async Task StockInquiryShowsTheArticlesStockPerBin()
         {
             var flyout = (MainFlyoutPage)app.App.MainPage;

@@ -121,10 +121,12 @@ namespace belnetor.Mde.Next.Services
         /// </summary>
         public async Task SynchDatabase()
         {
+            // A refused call returns before the try, so its finally does not clear the running
+            // sync's guard or switch the idle timer back on.
+            if (inSync) return;
+            inSync = true;
             try
             {
-                if (inSync) return;
-                inSync = true;
                 var dbSyncProvider = new DbSyncProvider();
 
                 dbSyncProvider.Initialize(this.SettingsService.DeviceService.GetLocalStoragePath(),
