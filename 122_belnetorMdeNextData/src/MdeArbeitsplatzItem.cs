@@ -7,7 +7,7 @@ namespace belnetor.Mde.Next.Data
     /// A device workplace per client; the defaults give a new row zero and empty strings instead of
     /// nulls.
     /// </summary>
-    [SqlTableInstruction("abaMdeUserArbeitsplaetze")]
+    [SqlTableInstruction("abaMdeArbeitsplaetze")]
     public class MdeArbeitsplatzItem
     {
         [Key]

@@ -75,6 +75,18 @@ namespace MdeNextAppData.Tests
             Assert.Equal(7, Assert.Single(FaBelegData.GetFaBelegeZeits(conn, null, 1, "4711", "Ord")).BelId);
         }
 
+        [Fact]
+        public void Workstation_saved_through_the_table_mapping_is_read_back()
+        {
+            using var conn = new Microsoft.Data.Sqlite.SqliteConnection("Data Source=:memory:");
+            conn.Open();
+            Dapper.SqlMapper.Execute(conn, "create table abaMdeArbeitsplaetze(Mandant int, Arbeitsplatz text, Matchcode text, Aktiv int);");
+
+            conn.Insert(new MdeArbeitsplatzItem { Mandant = 1, Arbeitsplatz = "AP9", Matchcode = "Tor 9", AktivBool = true });
+
+            Assert.Equal("Tor 9", MdeArbeitsplaetzeData.Get(conn, null, 1, "ap9").Matchcode);
+        }
+
         static ArtikelItem Artikel(short modus)
         {
             var art = new ArtikelItem { UserDefinedFields = new UserDefinedFieldsCollection("Artikel") };
