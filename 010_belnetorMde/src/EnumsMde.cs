@@ -442,9 +442,9 @@ namespace belnetor.Mde
         // name of 062 (MDE labels)
         Artikelposition = Artikel,
         // names of 078: article lines (receipt, removal, production, factor, ERP document lines); the parent
-        // of a compound and its target carrier (compound end); a pallet line; compartment start/end
+        // of a compound and its target carrier (compound end); a pallet line, and a compound's target once it holds its new
+        // pallet (SetPalette takes pallet lines only); compartment start/end
         Normal = Artikel,
-        Normal2Quittung = Artikel,
         Wareneingang = Artikel,
         LagerOut = Artikel,
         PpsArtikel = Artikel,
@@ -452,6 +452,7 @@ namespace belnetor.Mde
         BelnetorBelegPosition = Artikel,
         BelnetorBelegPositionChanged = Artikel,
         MasterPal = Palette,
+        Normal2Quittung = Palette,
         Vater = VerbundEnde,
         ZielLBPos = VerbundEnde,
         PackfachAnfang = KommissionierungStart,

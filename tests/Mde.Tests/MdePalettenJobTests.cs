@@ -109,7 +109,7 @@ namespace Mde.Tests
                 ziel.PosType = MdePositionsType.MasterPalZielLBPos;
                 ziel.Ladungstraegers.Add(new MdeBelegPositionLadungstraeger { Ladungstraeger = "KARTON", Typ = 1, Anzahl = 1 });
 
-                Assert.IsNotType<NullReferenceException>(Record.Exception(() => new VerbundCreator().Process(builder)));
+                Assert.Null(Record.Exception(() => new VerbundCreator().Process(builder)));
                 Assert.NotNull(ziel.Referenzen[0].Paletten[0].Palette());
             }
         }
