@@ -19,7 +19,7 @@ namespace Zusatzkosten.Tests
             return Program.Main(new[] { "--db", db, "--plugin", plugin, "macro" }.Concat(args).ToArray());
         }
 
-        // ZK-07: production orders 6001 and 6002 are added to PPS session 5 (data/zk-pps-seed.sql); once 6001 is finished, the
+        // ZK-07: production orders 6001 and 6002 are added to PPS session 5 (data/zk-pps-seed.sql) with the filter's cost type; once 6001 is finished, the
         // session's update refreshes both rows (6001 finished, 6002 not) instead of adding others.
         [Fact]
         public void PpsSession_InsertThenUpdate_RowsRefreshed()
@@ -29,14 +29,14 @@ namespace Zusatzkosten.Tests
             HostSession.CreateDatabase(db, 1, HostSession.DefaultUser);
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data");
             HostSession.Seed(db, new[] { "telrirel-seed.sql", "chk-seed.sql", "zk-seed.sql", "zk-pps-seed.sql" }.Select(f => Path.Combine(data, f)));
-            Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsInsertFaBelegeToErfassung", "_FilterErfassungsID=5", "_FilterBelIDVon=6001", "_FilterBelIDBis=6002"));
+            Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsInsertFaBelegeToErfassung", "_FilterErfassungsID=5", "_FilterBelIDVon=6001", "_FilterBelIDBis=6002", "_FilterKostenart=FRACHT"));
             using (var man = HostSession.Open(db))
                 man.MainDevice.RealConnection.Execute("UPDATE ELBELORPpsFaBelege SET IstBeendet = -1 WHERE BelID = 6001");
             Assert.Equal(0, RunMacro(db, "BelegZuordnungPpsUpdateFaBelegeToErfassung", "_FilterErfassungsID=5"));
             using (var man = HostSession.Open(db))
             {
-                var rows = man.MainDevice.RealConnection.Query<(int, int)>("SELECT BelID, FaIstBeendet FROM abaTmpZusatzkostenBelegZrdngPps WHERE ErfassungsID = 5 ORDER BY BelID").ToList();
-                Assert.Equal(new[] { (6001, -1), (6002, 0) }, rows);
+                var rows = man.MainDevice.RealConnection.Query<(int, int, string)>("SELECT BelID, FaIstBeendet, Kostenart FROM abaTmpZusatzkostenBelegZrdngPps WHERE ErfassungsID = 5 ORDER BY BelID").ToList();
+                Assert.Equal(new[] { (6001, -1, "FRACHT"), (6002, 0, "FRACHT") }, rows);
             }
         }
 

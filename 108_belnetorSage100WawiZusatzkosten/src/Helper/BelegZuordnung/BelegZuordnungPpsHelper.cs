@@ -245,13 +245,15 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.Helper.BelegZuordnung
 		/// <param name="artikelnummer"></param>
 		/// <param name="auspraegungId"></param>
 		/// <param name="nichtBeendet"></param>
+		/// <param name="kostenart">Kostenart der eingefügten Zeilen, wenn gesetzt</param>
 		public static void InsertBelegZuordnungFaBelege(
-			Mandant man, int erfassungsId, int? belIdVon, int? belIdBis, string artikelnummer, int? auspraegungId, bool? nichtBeendet)
+			Mandant man, int erfassungsId, int? belIdVon, int? belIdBis, string artikelnummer, int? auspraegungId, bool? nichtBeendet, string kostenart)
 		{
 			var belegZuordnungList = BelegZuordnungPpsData.GetSitzungItems(man, erfassungsId).ToList();
 
 			var belegZuordnungListNew = BelegZuordnungPpsData.GetSelectedFaBelege(
-				man, erfassungsId, belIdVon, belIdBis, artikelnummer, auspraegungId, nichtBeendet);
+				man, erfassungsId, belIdVon, belIdBis, artikelnummer, auspraegungId, nichtBeendet).ToList();
+			if (!string.IsNullOrEmpty(kostenart)) belegZuordnungListNew.ForEach(p => p.Kostenart = kostenart);
 
 			// -> belegZuordnungList mergen
 			BelegZuordnungPpsItem.Merge(belegZuordnungList, belegZuordnungListNew.ToList());

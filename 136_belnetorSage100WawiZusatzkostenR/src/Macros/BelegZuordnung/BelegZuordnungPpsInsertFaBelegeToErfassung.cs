@@ -71,7 +71,7 @@ namespace belnetor.Sage100.Wawi.Zusatzkosten.RealTimeData.Macros.BelegZuordnung
                 // Empty entries are removed before new ones are inserted.
                 BelegZuordnungPpsData.DeleteEmptyBelegZuordnungPps(Mandant, erfassungsId);
 
-                BelegZuordnungPpsHelper.InsertBelegZuordnungFaBelege(Mandant, erfassungsId, filterBelIDVon, filterBelIDBis, filterArtikelnummer, templateVariant, nurNichtBeendeteFA);
+                BelegZuordnungPpsHelper.InsertBelegZuordnungFaBelege(Mandant, erfassungsId, filterBelIDVon, filterBelIDBis, filterArtikelnummer, templateVariant, nurNichtBeendeteFA, filterKostenart);
 
                 cancel = false;
                 cancelMessage = string.Empty;
