@@ -123,12 +123,13 @@ namespace belnetor.Disposition
 
         /// <summary>
         /// Replaces each entry with a fresh clone so a later run does not change the saved starting
-        /// state.
+        /// state, then prepares the clones as Init does.
         /// </summary>
         internal void ResetBestand()
         {
             this.Bestaende.Clear();
             foreach (var kv in BestaendeLoaded) this.Bestaende.Add(kv.Key, kv.Value.Clone());
+            this.InitBestand();
         }
 
         internal decimal GetSicherheitsMenge(AutoDispoItem item)

@@ -70,6 +70,13 @@ namespace Disposition.Tests
                 Assert.Equal(0m, mehl.SicherheitsMenge.GetValueOrDefault());
                 Assert.Equal(3, mehl.Chargen.Count);                   // M-01, M-02 and the open framework quantity
                 Assert.Equal(40m, manager.Bestaende["d-200:0:ohne"].BestandBasis);
+
+                // a reset after init restores that usable stock, not the stock as loaded
+                typeof(DisBestandManager).GetMethod("ResetBestand", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(manager, null);
+                mehl = manager.Bestaende["d-100:0:ohne"];
+                Assert.Equal(125m, mehl.BestandBasis);
+                Assert.Equal(0m, mehl.SicherheitsMenge.GetValueOrDefault());
+                Assert.Equal(3, mehl.Chargen.Count);
             }
         }
 
