@@ -161,6 +161,12 @@ namespace Print.Tests
                 var prop = new GetMandantProperty().Run(man, Prms("_ManProp=40029", "_ManPropValueType=2", "_ManPropValue="), out cancel, out msg);
                 Assert.False(cancel, msg);
                 Assert.Equal("4", Value(prop, "_ManPropValue"));
+
+                // a preference that cannot be written is reported, not shown as success
+                man.MainDevice.GenericConnection.ExecuteNonQuery("DROP TABLE USysUserPreferences");
+                new GetSetPreferences().Run(man, Prms("_Method=Schreiben", "_FormName=Artikel", "_PreferenceSpalte=8"), out cancel, out msg);
+                Assert.True(cancel);
+                Assert.NotEmpty(msg);
             }
         }
 

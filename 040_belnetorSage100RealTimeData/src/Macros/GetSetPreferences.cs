@@ -37,6 +37,8 @@ namespace belnetor.Sage100.RealTimeData.Macros
                 // A missing "_FormName" parameter gives a null value, which ConversionHelper
                 // converts to a string before the form name is used.
                 string FormName = ConversionHelper.ToString(parameters.FirstOrDefault(p => p.KeyValue == "_" + this.PreferenceFormName)?.Value);
+                cancel = false;
+                cancelMessage = string.Empty;
                 // Any method value other than "Lesen" or "Schreiben" leaves the parameters
                 // unchanged.
                 switch (Method)
@@ -45,8 +47,6 @@ namespace belnetor.Sage100.RealTimeData.Macros
                     case "Schreiben": this.SetPreferences(parameters, FormName, ref cancel, ref cancelMessage); break;
                 }
                 
-                cancel = false;
-                cancelMessage = string.Empty;
                 return parameters;
             }
             catch (Exception ex)
