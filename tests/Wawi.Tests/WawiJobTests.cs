@@ -143,6 +143,23 @@ namespace Wawi.Tests
                 Assert.NotEmpty(rows);
                 Assert.All(rows, r => { Assert.Equal("D100", (string)r.Kunde); Assert.Equal("KH-A1", (string)r.Artikelnummer); Assert.Equal("Z1", (string)r.Zentrale); Assert.Equal("K1", (string)r.Kontor); });
             }
+
+            // the comparison period (December 2025) alone, no main period: customer D200's invoice of that month stays out
+            file = WawiDatabase.NewFile("kundenhierarchie.sql");
+            using (var man = WawiDatabase.Open(file))
+                man.MainDevice.GenericConnection.ExecuteNonQuery("INSERT INTO ELBELORVKBelege (Mandant, BelID, Belegkennzeichen, Belegdatum, A0Empfaenger, USER_Kunde, USER_Kontor, USER_Zentrale, USER_intZentrale) VALUES (1, 7103, 'VFR', '2025-12-03', 'D100', 'D100', 'K1', 'Z1', ''), (1, 7104, 'VFR', '2025-12-05', 'D200', 'D200', 'K2', 'Z2', '');"
+                    + " INSERT INTO ELBELORVKBelegePositionen (Mandant, BelID, BelPosID, Artikelnummer, Artikelgruppe, Menge, MengeVKUmrechnung, MengeVKEinheit, MengeVKNKS, MengeBasiseinheit, MengeBasisNKS) VALUES (1, 7103, 7203, 'KH-A1', 'G1', 3, 1, 'Stk', 0, 'Stk', 0), (1, 7104, 7204, 'KH-A1', 'G1', 4, 1, 'Stk', 0, 'Stk', 0);"
+                    + " INSERT INTO ELBELORStatVK (Mandant, BelPosId, Kunde, Kundengruppe, Artikel, Menge, Umsatz) VALUES (1, 7203, 'D100', 'KG1', 'KH-A1', 3, 7.50), (1, 7204, 'D200', 'KG1', 'KH-A1', 4, 10.00)");
+            Assert.Equal(0, WawiDatabase.Run(file, new[] { "belnetor.Sage100.Wawi.Kundenhierarchie.RealTimeData.dll" }, "process", "KundenhierarchieStatistikBusinessProcess",
+                "pArtikelnummerVon=A", "pArtikelnummerBis=ZZZ", "pArtikelgruppeVon=A", "pArtikelgruppeBis=ZZZ", "pKundeVon=D100", "pKundeBis=D100", "pKundengruppeVon=A", "pKundengruppeBis=ZZZ",
+                "pDatumVon=", "pDatumBis=", "pMitVergleichsdatum=-1", "pVergleichsdatumVon=2025-12-01", "pVergleichsdatumBis=2025-12-31",
+                "pZentraleInt=", "pZentrale=Z1", "pKontor=K1", "pKundenbereich=", "pConnId=0", "pUebertragungAuf=0", "pKunde=", "pKundengruppe="));
+            using (var man = WawiDatabase.Open(file))
+            {
+                var kunden = man.MainDevice.Query<string>("select Kunde from tabaKundenhierarchieStatistik where Mandant = 1").ToList();
+                Assert.NotEmpty(kunden);
+                Assert.All(kunden, k => Assert.Equal("D100", k));
+            }
         }
 
         // KH-02: copying the hierarchy from the addresses onto the documents gives both invoices Z9 / K9 / I9.

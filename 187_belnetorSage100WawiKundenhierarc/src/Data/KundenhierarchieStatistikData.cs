@@ -193,9 +193,9 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.Data
                     recordsourceClause += " AND KHKVKBelegePositionen.Artikelgruppe <= @artikelgruppeBis";
             }
 
-            // With both periods, rows from either period qualify: AND ((main) OR (comparison)).
-            // Parentheses are opened and closed across the two blocks, so changing one block
-            // requires the other.
+            // With both periods, rows from either period qualify: AND ((main) OR (comparison));
+            // with the comparison period alone: AND (comparison). Parentheses are opened and
+            // closed across the two blocks, so changing one block requires the other.
             if (clauseDate.Length > 0)
             {
                 if (requestProp.Vergleichsdatum & clauseDateVergleich.Length > 0)
@@ -207,7 +207,7 @@ namespace belnetor.Sage100.Wawi.Kundenhierarchie.Data
 
             if (requestProp.Vergleichsdatum & clauseDateVergleich.Length > 0)
             {
-                recordsourceClause += " OR (" + clauseDateVergleich.ToString().CustomReplace("KHKVKBelege.", "KHKVKBel.");
+                recordsourceClause += (clauseDate.Length > 0 ? " OR (" : " AND (") + clauseDateVergleich.ToString().CustomReplace("KHKVKBelege.", "KHKVKBel.");
                 recordsourceClause += ")";
                 if (clauseDate.Length > 0)
                     recordsourceClause += ")";
