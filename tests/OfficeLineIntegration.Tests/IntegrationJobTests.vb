@@ -119,6 +119,18 @@ Public Class IntegrationJobTests
         Assert.Equal(3D, chargen.Cast(Of ChargenEintrag)().Single().Menge)
     End Sub
 
+    ' Pulling from the last batch backwards: a quantity of 0 pulls nothing and leaves the batches, as Pull does.
+    <Fact>
+    Public Sub ChargenEintraege_PullDescendingZeroPullsNothing()
+        Dim chargen As New ChargenEintragCollection
+        chargen.Add(New ChargenEintrag With {.Charge = "CH-01", .Menge = 4})
+        chargen.Add(New ChargenEintrag With {.Charge = "CH-02", .Menge = 5})
+        Assert.Empty(Global.belnetor.OfficeLine.Integration.Extensions.ChargenEintragCollection.PullDescending(chargen, 0))
+        Assert.Equal({4D, 5D}, chargen.Cast(Of ChargenEintrag)().Select(Function(c) c.Menge).ToArray())
+        Dim gezogen = Global.belnetor.OfficeLine.Integration.Extensions.ChargenEintragCollection.PullDescending(chargen, 6)
+        Assert.Equal({"CH-01:1", "CH-02:5"}, gezogen.Cast(Of ChargenEintrag)().Select(Function(c) c.Charge & ":" & c.Menge.ToString("0")).ToArray())
+    End Sub
+
     Private Shared Function Position(platz As Integer, kurz As String, menge As Decimal, charge As String, serienNr As String) As LagerPosition
         Dim pos As New LagerPosition With {.PlatzHandle = platz, .Kurzbezeichnung = kurz, .Menge = menge, .MengeBasis = menge}
         pos.ChargenCollection.Add(New ChargenEintrag With {.Charge = charge, .Menge = menge})

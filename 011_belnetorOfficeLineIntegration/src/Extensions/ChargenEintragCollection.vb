@@ -182,7 +182,7 @@ Namespace Extensions
         Public Function PullDescending(ByVal aChargen As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragCollection, _
                                      ByVal menge As Decimal) As Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragCollection
             Dim result As New Renlarex.OfficeLine.Wawi.LagerEngine.ChargenEintragCollection
-            If menge <= 0 Then Return aChargen
+            If menge <= 0 Then Return result
 
             ' lager is a lazy filter, so each lager(i) reads current quantities. Walking from the
             ' end keeps lower indexes valid when an entry drops to zero and leaves the filter.
