@@ -108,10 +108,10 @@ Public Class Charge
 
 
     ''' <summary>
-    ''' The clone gets no Mandant and no user-defined field collection.
+    ''' The clone keeps the Mandant and the values of the user-defined fields loaded so far.
     ''' </summary>
     Public Function Clone() As Charge
-        Dim c As New Charge()
+        Dim c As New Charge(_man)
         c.Charge = Charge
         c.BestandsHandle = BestandsHandle
 
@@ -119,6 +119,11 @@ Public Class Charge
         c.LfdNummerInCharge = LfdNummerInCharge
         c.LfdNummerInArtikelCharge = LfdNummerInArtikelCharge
         c.Menge = Menge
+        If _userProperties IsNot Nothing Then
+            For Each f As UserDefinedField In _userProperties
+                c(f.Name) = f.Value
+            Next
+        End If
         Return c
     End Function
 

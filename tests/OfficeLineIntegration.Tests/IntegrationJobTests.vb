@@ -131,6 +131,20 @@ Public Class IntegrationJobTests
         Assert.Equal({"CH-01:1", "CH-02:5"}, gezogen.Cast(Of ChargenEintrag)().Select(Function(c) c.Charge & ":" & c.Menge.ToString("0")).ToArray())
     End Sub
 
+    ' A batch made with the company holds the user fields of class "Charge"; its clone keeps them and takes new values.
+    <Fact>
+    Public Sub Charge_CloneKeepsUserFields()
+        Using man = TestDatabase.Open()
+            Dim charge As New Charge(man) With {.Charge = "CH-01", .Menge = 5}
+            charge("USER_MaschinenNr") = "M-7"
+            Dim kopie = charge.Clone()
+            Assert.Equal(Of Object)("M-7", kopie("USER_MaschinenNr"))
+            kopie("USER_MaschinenNr") = "M-8"
+            Assert.Equal(Of Object)("M-8", kopie("USER_MaschinenNr"))
+            Assert.Equal(Of Object)("M-7", charge("USER_MaschinenNr"))
+        End Using
+    End Sub
+
     Private Shared Function Position(platz As Integer, kurz As String, menge As Decimal, charge As String, serienNr As String) As LagerPosition
         Dim pos As New LagerPosition With {.PlatzHandle = platz, .Kurzbezeichnung = kurz, .Menge = menge, .MengeBasis = menge}
         pos.ChargenCollection.Add(New ChargenEintrag With {.Charge = charge, .Menge = menge})
