@@ -29,7 +29,10 @@ Public Class FilterCollection
     End Sub
 
     Public Overloads Function Add(ByVal name As String) As Filter
-        Return Me.Add(name, "", "", Filter.FilterTypeEnum.FilterTypeNone, False)
+        If String.IsNullOrEmpty(name) Then Throw New ArgumentNullException("Name")
+        Dim newFilter As New Filter With {.Name = name}
+        Me.Add(newFilter)
+        Return newFilter
     End Function
 
     Public Overloads Function Add(ByVal name As String, ByVal operand As String, ByVal expression As String, ByVal type As Filter.FilterTypeEnum, ByVal active As Boolean) As Filter

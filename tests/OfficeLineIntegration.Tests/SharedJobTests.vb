@@ -77,6 +77,10 @@ Public Class SharedJobTests
             Assert.Throws(Of NotSupportedException)(Sub() f.Operand = "LIKE")
             Assert.Equal("=", f.Operand)
             Assert.Throws(Of ArgumentNullException)(Function() New Filter("Lager", "", "HL", Filter.FilterTypeEnum.FilterTypeString, True))
+            ' by name alone: an inactive filter without operand or expression
+            Dim nurName = filters.Add("Standort")
+            Assert.Same(nurName, filters(nurName.CollectionKey))
+            Assert.Equal({"Standort", "", "", "False"}, {nurName.Name, nurName.Operand, nurName.Expression, nurName.Active.ToString()})
             filters.Clear()
             Assert.Null(f.Parent)
         End Using
