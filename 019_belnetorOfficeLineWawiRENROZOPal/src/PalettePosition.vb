@@ -2138,8 +2138,10 @@ Partial Public Class PalettePosition
 
             ' AddSubPosition builds the child and links it to the target, and the copy then
             ' overwrites its ReferenzStID with the source's value. AddSubPosition itself does
-            ' not put the child into SubPositionen.
-            ppos.CopyTo(palPos.AddSubPosition(), deep)
+            ' not put the child into SubPositionen, so it is added here.
+            Dim subPos As PalettePosition = palPos.AddSubPosition()
+            ppos.CopyTo(subPos, deep)
+            palPos.SubPositionen.Add(subPos)
         Next
 
     End Sub

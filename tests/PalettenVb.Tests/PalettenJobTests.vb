@@ -305,4 +305,21 @@ Public Class PalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-04: a deep copy of a pallet line that holds one sub-line of 40 pieces gives the copy that sub-line, under the
+    ' copied line.
+    <Fact>
+    Public Sub PositionCopyKeepsSubPosition()
+        Using man = OpenDb()
+            Dim source As New PalettePosition(man, Nothing)
+            Dim subSource = source.AddSubPosition()
+            subSource.SetMenge(40D, 0S)
+            source.SubPositionen.Add(subSource)
+            Dim target As New PalettePosition(man, Nothing)
+            source.CopyTo(target)
+            Dim subTarget = CType(target.SubPositionen.Single(), PalettePosition)
+            Assert.Equal(40D, subTarget.MengeBasis)
+            Assert.Same(target, subTarget.ParentPosition)
+        End Using
+    End Sub
+
 End Class
