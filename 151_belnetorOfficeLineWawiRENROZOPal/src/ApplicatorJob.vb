@@ -21,6 +21,7 @@ Public Class ApplicatorJob
     Public Const SEMA_SCHNELLAENDERUNG_PALETI As String = "Paletten-Etikettierung (Schnelländerung)"
 
     Dim _jobs As New Dictionary(Of Integer, EtikettenJob)
+    Dim _jobZielLagerplatzIds As New Dictionary(Of Integer, Integer)
     Private _errors As ApplicationStateInfo
 
     ''' <summary>
@@ -438,6 +439,7 @@ Public Class ApplicatorJob
                     applJob.Initialize(man, _silentMode)
                     applJob.Read(DruckjobID)
                     _jobs.Add(DruckjobID, applJob)
+                    _jobZielLagerplatzIds.Add(DruckjobID, applJob.ZielLagerplatzId)
                 End If
 
                 ' An error on a cached job fails this record and every later record that uses the
@@ -454,6 +456,8 @@ Public Class ApplicatorJob
 
                 If ConversionHelper.ToInt32(recPaletten("PlatzID")) > 0 Then
                     applJob.ZielLagerplatzId = (ConversionHelper.ToInt32(recPaletten("PlatzID")))
+                Else
+                    applJob.ZielLagerplatzId = _jobZielLagerplatzIds(DruckjobID)
                 End If
 
                 Charge = ConversionHelper.ToString(recPaletten("Charge"))

@@ -103,6 +103,20 @@ Public Class ProduktionsPalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-16: rows 3101 and 3102 name bin 3001, the following row 3103 of the same print job 3002 names none: its pallet
+    ' goes to the job's target bin 3002.
+    <Fact>
+    Public Sub ApplicatorRowWithoutBinTakesJobsBin()
+        Using man = Open(_file)
+            Execute(man, "UPDATE abaPalEtiApplikatorPaletten SET PlatzID = 3001 WHERE Versandeinheit IN (3101, 3102)")
+            Execute(man, "INSERT INTO abaPalEtiApplikatorPaletten (Versandeinheit, Belegjahr, MaschinenNr, Artikelnummer, AuspraegungID, Herstellungsdatum, ProdAuftragNr, IstAnbruchPalette, MengeHandelseinheiten, LfdNummerInFA, AnzahlIEKartonProLage, AnzahlLagen, IstImportiert, IstGeaendert, IstAenderungImportiert, IstFehler) VALUES (3103, 2026, '07', 'PC-300', 0, '2026-12-18 10:10:00', 3001, 0, 40, '3', 10, 4, 0, 0, 0, 0)")
+            Dim appl As New ApplicatorJob()
+            appl.Import(man)
+            Assert.Equal(3001L, CLng(Scalar(man, "SELECT ZielLagerplatzID FROM abaPaletten WHERE PalID = 3101")))
+            Assert.Equal(3002L, CLng(Scalar(man, "SELECT ZielLagerplatzID FROM abaPaletten WHERE PalID = 3103")))
+        End Using
+    End Sub
+
     ' VPAL-16: with no open job on machine 07 each row gets a temporary print job; the one of the failed row (batch
     ' C-3102) is ended too, so no temporary job stays open.
     <Fact>
