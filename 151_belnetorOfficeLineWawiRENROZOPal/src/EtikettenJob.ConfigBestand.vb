@@ -189,6 +189,7 @@ Partial Public Class EtikettenJob
             'Mengen-Eintragung der Material-Charge gibts nur in der Einheit VP (also MNGE_LME) - daher muss eingerechnet werden!
             If BasicFunctions.FaMitMaterialCharge(_man, FaId, True) = True Then
                 tmp_intFaBelPosId = BasicFunctions.LookupFaBelPosIdMitMaterialCharge(_man, FaId, True)
+                BasicFunctions.LookupFaRessourceMitMaterialCharge(_man, FaId, True, dec_MaBelPosMENGE_LME)
             Else
                 'Diese Fehlermeldung wird durchs aufrufende Programm ausgegeben
                 Throw New OfficeLineException("Im Fertigungsautrag wurde keine Ressourcenposition für die Material-Charge angegeben.")

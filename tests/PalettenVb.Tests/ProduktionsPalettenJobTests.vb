@@ -131,6 +131,21 @@ Public Class ProduktionsPalettenJobTests
         End Using
     End Sub
 
+    ' VPAL-15: order 3001 takes its material batch from resource line 3011 (0.15 kg milk a piece from bin 3001); job 3002
+    ' (960 pieces) needs 144 kg, which the first of the two 150 kg milk pallets on bin 3001 covers.
+    <Fact>
+    Public Sub MaterialBatchStockCoversRequiredAmount()
+        Using man = Open(_file)
+            Execute(man, "UPDATE ELBELORArtikel SET USER_ChargennummerRegel = 12 WHERE Artikelnummer = 'PC-300'")
+            Execute(man, "INSERT INTO ELBELORPpsFaBelegePositionen (BelPosID, BelID, Mandant, Position, RessourceTyp, RessourceNummer, AuspraegungID, PlatzID, Menge, Lagermengeneinheit, USER_UebernahmeChargeInFertigartikel) VALUES (3011, 3001, 1, 1, 'MA', 'PC-MILCH', 0, 3001, 0.15, 'kg', -1)")
+            Execute(man, "INSERT INTO abaPaletten (Mandant, Versandeinheit, Belegjahr, PalID, IstInBestand, LagerplatzID, FreigabeStatus, Aktiv, IstGeloescht, BewegungsId) VALUES (1, 3301, 2026, 3301, -1, 3001, 3, -1, 0, 1), (1, 3302, 2026, 3302, -1, 3001, 3, -1, 0, 2)")
+            Execute(man, "INSERT INTO abaPalettenPos (Mandant, Versandeinheit, Belegjahr, StID, Artikelnummer, AuspraegungID, Menge, MengeArt, MengeBasis, MengeBasisEinheit, Mengeneinheit) VALUES (1, 3301, 2026, 1, 'PC-MILCH', 0, 150, 0, 150, 'kg', 'kg'), (1, 3302, 2026, 1, 'PC-MILCH', 0, 150, 0, 150, 'kg', 'kg')")
+            Dim j = Job(man)
+            Assert.True(j.Read(3002))
+            Assert.Equal("3301", j.GetMaterialChargenPalettenBestand().Single().Versandeinheit)
+        End Using
+    End Sub
+
     ' VPAL-17: scanned pallet 3201 of order 3001 is booked into stock on bin 3002 as finished goods of internal order 3601;
     ' the completion step then takes its material (480 x 0.15 kg milk from bin 3001) and marks it reported.
     <Fact>
