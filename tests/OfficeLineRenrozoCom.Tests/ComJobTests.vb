@@ -53,4 +53,21 @@ Public Class ComJobTests
         End Using
     End Sub
 
+    ' COM-03: a COM client asks a target-batch collection for a "resource::batch" key: K-100::C1 is in it, K-100::C2 not.
+    <Fact>
+    Public Sub ComClientAsksTargetBatchExists()
+        Using man = Open()
+            Dim oMan As Object = New Renlarex.OfficeLine.Interop90.Mandant(man)
+            Dim pos As Object = New Renlarex.OfficeLine.Pps.Fertigungsauftrag.Interop90.FaBelegPosition(
+                New Renlarex.OfficeLine.Pps.Fertigungsauftrag.BelegPosition With {.RessourceNummer = "K-100"})
+            Dim soll As Object = CreateObject("obdeDor.abaSollCharge")
+            soll.Initialize(oMan, pos)
+            soll.Charge = "C1"
+            Dim col As Object = CreateObject("obdeDor.abaSollChargen")
+            col.Add(soll)
+            Assert.True(col.Exists("K-100::C1"))
+            Assert.False(col.Exists("K-100::C2"))
+        End Using
+    End Sub
+
 End Class

@@ -11,7 +11,7 @@ Namespace obdeDor
         Sub Add(ByVal oItem As obdeDor.abaSollCharge)
         ReadOnly Property Count() As Integer
         Sub Remove(ByVal index As Integer)
-        Sub Exists(ByVal key As String)
+        Function Exists(ByVal key As String) As Boolean
         Sub RemoveByItem(ByVal oItem As obdeDor.abaSollCharge)
         Sub Clear()
         ReadOnly Property Gesamtmenge() As Decimal

@@ -69,9 +69,9 @@ Namespace belnetor.OfficeLine.Wawi.RENROZO.Chargen.Interop
             CType(_realObject, Integration.Chargen.ISollChargenCollectionBase).RemoveAt(index)
         End Sub
 
-        Public Sub Exists(ByVal key As String) Implements obdeDor.abaSollChargen.Exists
-            CType(_realObject, Integration.Chargen.ISollChargenCollectionBase).Exists(key)
-        End Sub
+        Public Function Exists(ByVal key As String) As Boolean Implements obdeDor.abaSollChargen.Exists
+            Return CType(_realObject, Integration.Chargen.ISollChargenCollectionBase).Exists(key)
+        End Function
 
         Public Sub RemoveByItem(ByVal oItem As obdeDor.abaSollCharge) Implements obdeDor.abaSollChargen.RemoveByItem
             CType(_realObject, Integration.Chargen.ISollChargenCollectionBase).Remove(CType(oItem, abaSollCharge).GetRealObject)
