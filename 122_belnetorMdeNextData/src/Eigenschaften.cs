@@ -66,11 +66,7 @@ namespace belnetor.Mde.Next.Data
         public const int MengenvorschlagAusFaBelegPosition = 60;
         public const int MaterialrueckmeldungPruefen = 61;
         public const int VerboteneZiellLagerorte = 10062;
-        /// <summary>
-        /// Shares the value 61 with MaterialrueckmeldungPruefen, so both names address the same
-        /// setting.
-        /// </summary>
-        public const int MitELBELORChargenAuspraegungID = 61;
+        public const int MitELBELORChargenAuspraegungID = 63;
         public const int SpeichernArtikelInWaageProtokoll = 64;
         public const int UeberlieferungChargenreservierungZulaessig = 65;
         public const int PositionBeibehaltenModus = 66;

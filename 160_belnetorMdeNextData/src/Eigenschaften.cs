@@ -1,9 +1,7 @@
 namespace belnetor.MdeNext.Data
 {
     /// <summary>
-    /// Numeric IDs of device settings. Values above 10000 are kept apart from the small ones, and
-    /// MaterialrueckmeldungPruefen and MitELBELORChargenAuspraegungID share 61, so a lookup by 61
-    /// cannot tell them apart.
+    /// Numeric IDs of device settings. Values above 10000 are kept apart from the small ones.
     /// </summary>
     public class Eigenschaften
     {
@@ -123,10 +121,7 @@ namespace belnetor.MdeNext.Data
 
         public const int VerboteneZilelLagerorte = 10062;
 
-        /// <summary>
-        /// Same value as MaterialrueckmeldungPruefen.
-        /// </summary>
-        public const int MitELBELORChargenAuspraegungID = 61;
+        public const int MitELBELORChargenAuspraegungID = 63;
 
         public const int SpeichernArtikelInWaageProtokoll = 64;
 

@@ -52,6 +52,15 @@ namespace MdeNextAppData.Tests
         }
 
         [Fact]
+        public void Batch_variant_setting_is_read_apart_from_the_material_feedback_check()
+        {
+            var art = new MdeBelegartenItem { Eigenschaften = { [61] = "0", [63] = "-1" } };
+
+            Assert.False(art.GetProperty<bool>(Eigenschaften.MaterialrueckmeldungPruefen));
+            Assert.True(art.GetProperty<bool>(Eigenschaften.MitELBELORChargenAuspraegungID));
+        }
+
+        [Fact]
         public void Failed_capture_is_an_error_and_a_batch_row_shows_its_batch_and_a_clone_owns_its_references()
         {
             var pos = new MdeBelegPosition { Artikelnummer = "A-1" };

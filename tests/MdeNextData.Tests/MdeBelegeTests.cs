@@ -67,6 +67,20 @@ public class MdeBelegeTests
     }
 
     [Fact]
+    public void DocumentType_ReadsTheBatchVariantSettingApartFromTheMaterialFeedbackCheck()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        conn.Execute("insert into abaMdeBelegarten (Kennzeichen, Aktiv) values ('PR', -1)");
+        conn.Execute("insert into abaEigenschaften (Mandant, Typ, Eigenschaft, Bereich, Wert) values (1, 0, 61, 'PR', '0'), (1, 0, 63, 'PR', '-1')");
+
+        var art = MdeBelegartenData.Get(conn, null, 1, "PR");
+
+        Assert.False(art.GetProperty<bool>(Eigenschaften.MaterialrueckmeldungPruefen));
+        Assert.True(art.GetProperty<bool>(Eigenschaften.MitELBELORChargenAuspraegungID));
+    }
+
+    [Fact]
     public void SollBeleg_Lock_IsRefusedToAUserWhoseNameIsOnlyPartOfTheHolders()
     {
         using var db = new Database();
