@@ -211,23 +211,23 @@ namespace belnetor.Mde.Next.Data
             Lagerplaetze = lps;
         }
 
-        static LagerplatzDataCache _instance;
+        static readonly ConcurrentDictionary<string, LagerplatzDataCache> _instances = new ConcurrentDictionary<string, LagerplatzDataCache>();
         static object _locker = new object();
         public List<LagerplaetzeItem> Lagerplaetze { get; private set; }
 
         /// <summary>
-        /// Double-checked lock so the location list is loaded once per process; manId and conn from
-        /// later calls are ignored once loaded.
+        /// Double-checked lock so the location list is loaded once per connection string and manId.
         /// </summary>
         public static LagerplatzDataCache Instance(IDbConnection conn, IDbTransaction trans, short manId) {
-            if (_instance == null) {
+            var key = conn.ConnectionString + "|" + manId;
+            if (!_instances.TryGetValue(key, out LagerplatzDataCache instance)) {
                 lock (_locker) {
-                    if (_instance == null) {
-                        _instance = new LagerplatzDataCache(GetLagerplaetze(conn, trans, manId));
+                    if (!_instances.TryGetValue(key, out instance)) {
+                        instance = _instances[key] = new LagerplatzDataCache(GetLagerplaetze(conn, trans, manId));
                     }
                 }
             }
-            return _instance;
+            return instance;
         }
 
         internal static LagerplatzDataCache Load(IDbConnection conn, IDbTransaction trans, short manId) {

@@ -41,16 +41,15 @@ namespace belnetor.MdeNext.Data
     }
 
     /// <summary>
-    /// This class should be instanced as a Singleton
+    /// This class should be instanced once per connection and Mandant
     /// </summary>
     public class LagerplatzDataCache
     {
         static readonly object _locker = new object();
         /// <summary>
-        /// One static instance serves every connection name and client; after the first load, later
-        /// calls return the same list whatever manId they pass.
+        /// Keyed by connection string and manId.
         /// </summary>
-        static LagerplatzDataCache _instance;
+        static readonly ConcurrentDictionary<string, LagerplatzDataCache> _instances = new ConcurrentDictionary<string, LagerplatzDataCache>();
 
         public List<LagerplaetzeItem> Lagerplaetze { get; private set; }
 
@@ -68,20 +67,21 @@ namespace belnetor.MdeNext.Data
         /// <returns></returns>
         public static LagerplatzDataCache Instance(IDbConnection conn, IDbTransaction trans, short manId)
         {
-            if (_instance == null)
+            var key = conn.ConnectionString + "|" + manId;
+            if (!_instances.TryGetValue(key, out var instance))
             {
-                // Double-checked lock, so the places are read from the database only once even
-                // when calls run in parallel.
+                // Double-checked lock, so the places are read from the database only once per key
+                // even when calls run in parallel.
                 lock (_locker)
                 {
-                    if (_instance == null)
+                    if (!_instances.TryGetValue(key, out instance))
                     {
-                        _instance = new LagerplatzDataCache(GetLagerplaetze(conn, trans, manId));
+                        instance = _instances[key] = new LagerplatzDataCache(GetLagerplaetze(conn, trans, manId));
                     }
                 }
             }
 
-            return _instance;
+            return instance;
         }
 
         internal static LagerplatzDataCache Load(IDbConnection conn, IDbTransaction trans, short manId)

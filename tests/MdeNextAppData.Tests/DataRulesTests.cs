@@ -85,6 +85,21 @@ namespace MdeNextAppData.Tests
         }
 
         [Fact]
+        public void Storage_place_cache_of_a_second_client_holds_that_clients_places()
+        {
+            using var conn = new Microsoft.Data.Sqlite.SqliteConnection("Data Source=:memory:");
+            conn.Open();
+            Dapper.SqlMapper.Execute(conn, "create table ELBELORLagerorte(Mandant int, Lagerkennung text, Aktiv int);" +
+                "create table ELBELORLagerplaetze(Mandant int, PlatzID int, Lagerkennung text, Kurzbezeichnung text);" +
+                "insert into ELBELORLagerorte values (1, 'L1', -1), (2, 'L2', -1);" +
+                "insert into ELBELORLagerplaetze values (1, 1, 'L1', 'M1'), (2, 2, 'L2', 'M2');");
+
+            LagerplatzDataCache.Instance(conn, null, 1);
+
+            Assert.Equal("M2", Assert.Single(LagerplatzDataCache.Instance(conn, null, 2).Lagerplaetze).Kurzbezeichnung);
+        }
+
+        [Fact]
         public void Workstation_saved_through_the_table_mapping_is_read_back()
         {
             using var conn = new Microsoft.Data.Sqlite.SqliteConnection("Data Source=:memory:");

@@ -25,6 +25,21 @@ public class StockAndPositionTests
     }
 
     [Fact]
+    public void Storage_place_cache_of_a_second_client_holds_that_clients_places()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        conn.Execute("insert into ELBELORLagerorte (Mandant, Lagerkennung, Aktiv) values (1, 'L1', -1), (2, 'L2', -1)");
+        conn.Execute("insert into ELBELORLagerplaetze (Mandant, PlatzID, Lagerkennung, Kurzbezeichnung) values (1, 1, 'L1', 'M1'), (2, 2, 'L2', 'M2')");
+
+        LagerplatzDataCache.Instance(conn, null, 1);
+        var second = LagerplatzDataCache.Instance(conn, null, 2);
+
+        Assert.Equal("M2", Assert.Single(second.Lagerplaetze).Kurzbezeichnung);
+        Assert.Equal("M1", Assert.Single(LagerplatzDataCache.Instance(conn, null, 1).Search(new SearchParameters()).Items).Kurzbezeichnung);
+    }
+
+    [Fact]
     public void Split_targets_get_only_their_own_variant()
     {
         using var db = new Database();
