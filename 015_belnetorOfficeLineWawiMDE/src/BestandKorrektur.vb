@@ -345,12 +345,12 @@ Public Class BestandKorrektur
     End Function
 
     ''' <summary>
-    ''' One receipt call is made per reference, and the pallets scanned for that reference are
-    ''' attached to the returned booking.
+    ''' One receipt call is made per reference, with that reference's quantity on the position's
+    ''' bin, and the pallets scanned for that reference are attached to the returned booking.
     ''' </summary>
     Private Sub prepareZugang(ByVal mdePos As MdeBelegPosition)
         For Each mdePosRef As MdePositionReferenz In mdePos.MdePosReferenzen
-            Dim lagerplatzBuchung As belnetorLagerplatzBuchung = addZugangLagerBuchung(mdePos.Artikelnummer, mdePos.AuspraegungID, mdePos.ToLagerPos)
+            Dim lagerplatzBuchung As belnetorLagerplatzBuchung = addZugangLagerBuchung(mdePos.Artikelnummer, mdePos.AuspraegungID, mdePosRef.ToLagerPositionWithArtikelnummer)
             addPalettenZugang(mdePosRef, lagerplatzBuchung)
         Next
     End Sub

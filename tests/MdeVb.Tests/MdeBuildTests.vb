@@ -152,6 +152,18 @@ Public Class MdeBuildTests
         Assert.Equal(-1L, Count(man, "SELECT IstVerarbeitet FROM abaMdeBelege WHERE MdeBelID = 2612190017"))
     End Sub
 
+    ''' <summary>VMDE-06: the counted 5 in two references (3 + 2) are booked in once each, so the place holds 5.</summary>
+    <Fact>
+    Public Sub BestandKorrektur_BooksEachReferenceWithItsOwnQuantity()
+        Dim man = Open()
+        Scalar(man, "UPDATE abaMdeBelegePositionenReferenz SET Menge = 3, MengeBasis = 3 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190017")
+        Scalar(man, "INSERT INTO abaMdeBelegePositionenReferenz (Mandant, SessionID, MdeBelID, MdeBelPosID, ReferenzBelPosID, ReferenzBelPosStID, MachineID, Menge, MengeBasis, MengeVerarbeitet, ReferenzBelID, IstVerarbeitet) VALUES (1, 0, 2612190017, 1, 1, 0, 'VMDE', 2, 2, 0, 0, 0)")
+        Dim engine = Release(man, 2612190017L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT SUM(MengeBasis) FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'ZV' AND ZielLPKennung = 11")))
+        Assert.Equal(5D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 11 AND Artikelnummer = 'A-100'")))
+    End Sub
+
     ''' <summary>VMDE-06: the bin-to-bin bookings stop at the refused MDE Lager licence, nothing is booked.</summary>
     <Fact>
     Public Sub MdeBuildLager_StopsAtTheRefusedMdeLagerLicence()
