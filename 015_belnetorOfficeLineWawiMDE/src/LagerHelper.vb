@@ -102,7 +102,7 @@ Public Class LagerHelper
         sql.Append(vbTab & "ON b.Mandant = a.Mandant AND b.Artikelnummer = a.Artikelnummer")
         sql.Append(" LEFT JOIN ELBELORLagerplatzbestaendeChargen bc  with (readuncommitted)")
         sql.Append(vbTab & "ON b.Mandant = bc.Mandant AND b.BestandsID = bc.BestandsID")
-        sql.Append(" WHERE b.Mandant = @Mandant AND b.Artikelnummer = @Artikelnummer AND b.AuspraegungId = @AuspraegungId")
+        sql.Append(" WHERE b.Mandant = @Mandant AND b.Artikelnummer = @Artikelnummer AND b.AuspraegungId = @AuspraegungId AND b.PlatzID = @PlatzID")
         ' One parameter @Charge0..@ChargeN is created per batch. The names must match the
         ' parameters added in the loop below. Because the filter is on the LEFT JOIN column, stock
         ' rows without a batch are dropped once batches are given.
@@ -119,6 +119,7 @@ Public Class LagerHelper
         cmd.AppendInParameter("Mandant", GetType(Short), man.Id)
         cmd.AppendInParameter("Artikelnummer", GetType(String), lagerPos.Artikelnummer)
         cmd.AppendInParameter("AuspraegungId", GetType(Integer), lagerPos.AuspraegungId)
+        cmd.AppendInParameter("PlatzID", GetType(Integer), lagerPos.PlatzHandle)
         For idx As Integer = 0 To lagerPos.ChargenCollection.Count - 1
             cmd.AppendInParameter("Charge" & idx.ToString(), GetType(String), lagerPos.ChargenCollection(idx).Charge)
         Next

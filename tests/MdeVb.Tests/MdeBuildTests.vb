@@ -98,6 +98,20 @@ Public Class MdeBuildTests
         Assert.Equal(1L, Count(man, "SELECT BelIdELBELOR FROM abaMdeBelege WHERE MdeBelID = 2612190014"))
     End Sub
 
+    ''' <summary>VMDE-04 with a stock tolerance (type V-VT, vmde-toleranz-seed.sql): place 11 holds 20 of the 5 shipped, so
+    ''' no correction receipt is booked, whatever the other place 12 of A-100 holds.</summary>
+    <Fact>
+    Public Sub MdeBuildVersandVk_ChecksTheToleranceAgainstTheStockOfThePositionsPlace()
+        Dim man = Open()
+        Scalar(man, "INSERT INTO ELBELORArtikel (Mandant, Artikelnummer, Bezeichnung1, Basismengeneinheit, Aktiv) VALUES (1, 'EPAL', 'Europalette', 'Stk', -1)")
+        Scalar(man, "INSERT INTO ELBELORMandanten (Mandant, Eigenschaft, Jahr, PartnerId, Wert, Cache) VALUES (1, 250200478, 0, '*', 'EPAL', 0)")
+        Scalar(man, "INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Bestand) VALUES (1, 902, 12, 'A-100', 0, 2)")
+        Dim engine = Release(man, 2612190031L)
+        Assert.Equal(0, engine.Errors.NumberOfErrors)
+        Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORLagerplatzbuchungen WHERE Bewegungsart = 'ZM'"))
+        Assert.Equal(20D, CDec(Scalar(man, "SELECT Bestand FROM ELBELORLagerplatzbestaende WHERE PlatzID = 11 AND Artikelnummer = 'A-100'")))
+    End Sub
+
     ''' <summary>VMDE-05: the 5 pieces are picked from the captured pallet 2001 (10), which keeps 5.</summary>
     <Fact>
     Public Sub MdeBuildKomm_BuildsThePickingDocumentOnAPalletAndQueuesItsLabel()
