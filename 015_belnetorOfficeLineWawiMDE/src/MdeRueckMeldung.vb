@@ -56,8 +56,8 @@ Public Class MdeRueckMeldung
   Private _apLoStd As Decimal
   Private _apApKosten As Decimal
   Private _apLoKosten As Decimal
-  Private _arbeitsplatzanteil As Decimal
-  Private _lohnanteil As Decimal
+  Private _arbeitsplatzanteil As Decimal = 1D
+  Private _lohnanteil As Decimal = 1D
 
   Private _ssApStd As Decimal
   Private _ssApKosten As Decimal

@@ -306,6 +306,21 @@ Public Class MdeBuildTests
         Assert.Equal(0L, Count(man, "SELECT COUNT(*) FROM ELBELORPpsRueckmeldungen"))
     End Sub
 
+    ''' <summary>VMDE-12: 2 hours of work time of worker M1 (rate 0.5 per minute) give labour costs of 60 on the posting
+    ''' that Save2PPSRueckmeldung builds before its licence check.</summary>
+    <Fact>
+    Public Sub Save2PPSRueckmeldung_PostsTheLabourCostsOfTheWorkTime()
+        Dim man = Open()
+        Scalar(man, "UPDATE ELBELORMitarbeiter SET Verrechnungssatz = 0.5 WHERE Mandant = 1 AND Nummer = 'M1'")
+        Scalar(man, "INSERT INTO abaMdeRueckMeldungen (Mandant, MdeRueckMeldungID, ReferenzBelID, ReferenzBelPosID, MachineID, Typ, Mitarbeiternummer, IstRuesten, DatumZeitStart, DatumZeitEnde, IstEnde, Leistungsgrad) " &
+                    "VALUES (1, 7, 1001, 2002, 'VMDE', 1, 'M1', 0, '2026-12-19 08:00:00', '2026-12-19 10:00:00', -1, 1)")
+        Dim rueckmeldung As New MdeRueckMeldung()
+        Assert.True(rueckmeldung.Initialize(man))
+        Assert.True(rueckmeldung.Load("VMDE", 7, 1001, 2002, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0))
+        Dim posting As Object = GetType(MdeRueckMeldung).GetMethod("GetPpsRueckmeldung", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(rueckmeldung, Nothing)
+        Assert.Equal(60D, Math.Round(CDec(posting.LohnKostenBetriebGesamtIst), 2))
+    End Sub
+
     ''' <summary>VMDE-01: preparing a document drops only the empty batch entry of a position without batch obligation.</summary>
     <Fact>
     Public Sub PrepareMdeBeleg_DropsOnlyTheEmptyBatchEntryOfAPositionWithoutBatchObligation()
