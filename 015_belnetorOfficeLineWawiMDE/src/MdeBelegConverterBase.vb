@@ -600,12 +600,14 @@ Public MustInherit Class MdeBelegConverterBase
 
                 If belegartenFreigabeEinstellungenPositionenItem.Standort OrElse belegartenFreigabeEinstellungenPositionenItem.Lager OrElse belegartenFreigabeEinstellungenPositionenItem.LagerplatzId Then
                     ' Location criteria apply only when a storage place id is given. With 0 or
-                    ' less they match every position.
+                    ' less they match every position. The candidate's place is its LagerplatzID,
+                    ' or its HerkunftsLPKennung where its kind keeps the place there.
                     If platzId > 0 Then
-                        If belegartenFreigabeEinstellungenPositionenItem.LagerplatzId AndAlso Not Object.Equals(ressPos.PlatzHandle, platzId) Then Continue For
+                        Dim platzIdMdePos As Integer = If(existingMdePos.LagerplatzID = 0, existingMdePos.HerkunftsLPKennung, existingMdePos.LagerplatzID)
+                        If belegartenFreigabeEinstellungenPositionenItem.LagerplatzId AndAlso Not Object.Equals(platzIdMdePos, platzId) Then Continue For
                         If belegartenFreigabeEinstellungenPositionenItem.Standort OrElse belegartenFreigabeEinstellungenPositionenItem.Lager Then
-                            Dim lagerplatzCacheItemRess As LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(_man, ressPos.PlatzHandle, LagerplatzCache)
-                            Dim lagerplatzCacheItem As LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(_man, platzId, LagerplatzCache)
+                            Dim lagerplatzCacheItemRess As LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(_man, platzId, LagerplatzCache)
+                            Dim lagerplatzCacheItem As LagerplatzCacheItem = LagerplatzCache.AddNotExistingItem(_man, platzIdMdePos, LagerplatzCache)
                             ' If either storage place cannot be loaded into the cache, warehouse
                             ' and site are not compared.
                             If lagerplatzCacheItemRess IsNot Nothing AndAlso lagerplatzCacheItem IsNot Nothing Then

@@ -27,6 +27,23 @@ Public Class MdeConverterTests
         Assert.Equal("A-100", Scalar(man, "SELECT p.Artikelnummer FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-SO'"))
     End Sub
 
+    ''' <summary>With positions merged by article and storage place (type C-SZ, vmde-conv-zusammenfassen.sql), a resource
+    ''' of A-100 on place 12 is not merged into the A-100 position on place 11, one on place 11 is.</summary>
+    <Fact>
+    Public Sub GetExistingMdePos_MergesAResourceOnlyIntoAPositionOnItsPlace()
+        Dim man = Open()
+        Dim mdeBeleg As New MdeBeleg()
+        Assert.True(mdeBeleg.Initialize(man, 2026S))
+        Assert.True(mdeBeleg.Load("VMDE", 0, 2612190003L, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0))
+        Using converter As New MdeBelegConverterAbfBelege()
+            Assert.True(converter.Initialize(man, 2026S, "C-SZ", Erfassungsart.Verkauf, MdeEnum.MDE_BELEGFREIGABE_AUTO_IMPORT_MODES.MDE_BELEGFREIGABE_AUTO_IMPORT_MODE_OFF,
+                                             True, New Message(), New ApplicationStateInfo()))
+            converter.MdeBeleg = mdeBeleg
+            Assert.Null(converter.GetExistingMdePos(New Renlarex.OfficeLine.Pps.Ressourcenliste.RessourcenPosition With {.RessourceNummer = "A-100", .PlatzHandle = 12}, Nothing, 12))
+            Assert.Same(mdeBeleg.MdePositionen(0), converter.GetExistingMdePos(New Renlarex.OfficeLine.Pps.Ressourcenliste.RessourcenPosition With {.RessourceNummer = "A-100", .PlatzHandle = 11}, Nothing, 11))
+        End Using
+    End Sub
+
     ''' <summary>What a device has captured of the order position and is not processed yet is not released again.</summary>
     <Fact>
     Public Sub BelegFreigabe_LeavesOutWhatADeviceHasCapturedOfThePosition()
