@@ -503,9 +503,12 @@ Public Class MdeBelegConverterKomOld
                 If mdePosExists Then mdePosExists = (mdePosSource.Chargenpflicht = mdeBelPos.Chargenpflicht)
 
                 If istUmlagerung Then
-                    ' For relocations only the picking position's bin is compared, and only when
-                    ' it has one. The override and the destination id are both compared with
-                    ' LagerplatzID.
+                    ' For relocations the picking position must lie on the bin and origin bin that
+                    ' SetMdePosLagerplatz gives a new position: the override where one is given,
+                    ' else the source's bin.
+                    Dim mdePosLagerplatz As New MdeBelegPosition
+                    SetMdePosLagerplatz(mdePosLagerplatz, mdePosSource, lagerplatzIdNeu, herkunftslagerplatzIdNeu, ziellagerplatzIdNeu)
+                    If mdePosExists Then mdePosExists = (mdeBelPos.LagerplatzID = mdePosLagerplatz.LagerplatzID And mdeBelPos.HerkunftsLPKennung = mdePosLagerplatz.HerkunftsLPKennung)
                     If lagerplatzIdNeu > 0 Then
                         'Commentare siehe: Sub SetMdePosLagerplatz
                         If mdePosExists Then

@@ -69,6 +69,29 @@ Public Class MdeKommLagerTests
                                                "FROM abaMdeBelegePositionen p JOIN abaMdeBelege b ON b.MdeBelID = p.MdeBelID WHERE b.MdeBelegkennzeichen = 'C-UM' AND b.IstSollBeleg = -1"))
     End Sub
 
+    ''' <summary>Filling the picking store (MdeBelegConverterKomOld) with no bin given: the 5 A-100 of a delivery on place 11
+    ''' and the 5 of one on place 12 become two relocation positions, one per bin.</summary>
+    <Fact>
+    Public Sub KomOld_KeepsRelocationsFromDifferentBinsApart()
+        Dim man = Open()
+        Scalar(man, "UPDATE abaMdeBelegePositionen SET LagerPlatzID = 12 WHERE MachineID = 'VMDE' AND MdeBelID = 2612190012")
+        Dim quellen As New List(Of MdeBeleg)
+        For Each mdeBelId As Long In {2612190003L, 2612190012L}
+            Dim quelle As New MdeBeleg()
+            Assert.True(quelle.Initialize(man, 2026S))
+            Assert.True(quelle.Load("VMDE", 0, mdeBelId, MdeEnum.MDE_SAVE_MODE.MDE_SAVE_MODE_STANDARD, 0))
+            quellen.Add(quelle)
+        Next
+        Dim ziel As New MdeBeleg()
+        ziel.Initialize(man, 2026S, "C-UM")
+        Dim converter As New MdeBelegConverterKomOld()
+        converter.Initialize(man, New MdeKommLagerFuellen())
+        For Each quelle As MdeBeleg In quellen
+            Assert.True(converter.ConvertMdeBelegPos2MdeBelegPos(quelle.MdePositionen(0), ziel, 1, 0, 0, 0, True, 0, "", "", New ApplicationStateInfo()))
+        Next
+        Assert.Equal({"11:5", "12:5"}, ziel.MdePositionen.Cast(Of MdeBelegPosition).Select(Function(p) p.LagerplatzID & ":" & p.MengeBasis).OrderBy(Function(s) s).ToArray())
+    End Sub
+
     ''' <summary>Source and target area must differ.</summary>
     <Fact>
     Public Sub Umlagerung_RefusesTheSameAreaAsSourceAndTarget()
