@@ -188,6 +188,7 @@ Namespace BusinessLogic
                     For Each mdePosRefCh In mdePosRefSubst.MdePosRefChargen
 
                         Dim subst As Decimal = 0
+                        removed = False
 
                         For Each mdePosRef In mdePos.MdePosReferenzen
 
@@ -236,7 +237,7 @@ Namespace BusinessLogic
 
                         Next
 
-                        If removed Then Exit For
+                        If removed Then Continue For
 
                         ' A shortfall is only written through Debug.Print, which runs in DEBUG
                         ' builds alone. The subtraction never raises an error and leaves whatever
@@ -253,6 +254,8 @@ Namespace BusinessLogic
 
                     For Each mdePosRefSn In mdePosRefSubst.MdePosRefSeriennummern
 
+                        removed = False
+
                         For Each mdePosRef In mdePos.MdePosReferenzen
 
                             Dim mdePosRefSn1 = mdePosRef.MdePosRefSeriennummern.Where(Function(p) p.Seriennummer = mdePosRefSn.Seriennummer).ToList()
@@ -267,7 +270,7 @@ Namespace BusinessLogic
 
                         Next
 
-                        If removed Then Exit For
+                        If removed Then Continue For
 
                         If Not removed Then Debug.Print($"Sustract Seriennummer '{mdePosRefSn.Seriennummer}' fehlgeschlagen")
 
@@ -282,6 +285,7 @@ Namespace BusinessLogic
                     For Each mdePosRefPal In mdePosRefSubst.MdePosRefPaletten
 
                         Dim subst As Decimal = 0
+                        removed = False
 
                         For Each mdePosRef In mdePos.MdePosReferenzen
 
@@ -326,7 +330,7 @@ Namespace BusinessLogic
 
                         Next
 
-                        If removed Then Exit For
+                        If removed Then Continue For
 
                         If Not removed Then Debug.Print($"Sustract Versandeinheit '{mdePosRefPal.Versandeinheit}' fehlgeschlagen, nur Menge '{subst}' von '{mdePosRefPal.MengeBasis}' entfernt")
 
