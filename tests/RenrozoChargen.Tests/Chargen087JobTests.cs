@@ -161,5 +161,33 @@ namespace RenrozoChargen.Tests
                 Assert.Equal("L-710:-,L-720:-", Grades());
             }
         }
+
+        // RNZ-19: an error the customization hook reports while batch K-100/C1 fills the screen's container, or the
+        // container the batch, stops the filling.
+        [Fact]
+        public void ChargeMainDataContainer_HookFehlerBrichtAb()
+        {
+            using (var man = RenrozoDatabase.Open())
+            {
+                var c = belnetor.Sage100.Wawi.RENROZO.Chargen.Helper.ChargeHelper.GetChargeMainContainer(man, "K-100", 0, "C1", false);
+                var dto = ChargeMainDataContainer.ToDataContainer(man, c);
+                Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Register(new HookFehler());
+                try
+                {
+                    Assert.Throws<ApplicationException>(() => ChargeMainDataContainer.ToDataContainer(man, c));
+                    Assert.Throws<ApplicationException>(() => dto.FromDataContainer(man));
+                }
+                finally { Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear(); }
+            }
+        }
+
+        private class HookFehler : Renlarex.OfficeLine.Shared.Customizing.IGarritixCallback
+        {
+            public bool Entry(Renlarex.OfficeLine.Shared.Customizing.IGarritixContext context)
+            {
+                (context as belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.GARRITIX.GarritixContextChargeMainContainerProxy)?.Errors.AppendError(1, "Hook");
+                return true;
+            }
+        }
 }
 }

@@ -2,6 +2,7 @@ using System;
 using belnetor.Sage100.Wawi.RENROZO.Chargen.Entities.Charge;
 using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Chargen.RealTimeData.GARRITIX;
 
@@ -19,6 +20,7 @@ public class GarritixContextChargeMainContainerProxy : GarritixContextEngine2
     /// </summary>
     private readonly ChargeMainContainer _chargeMainContainer;
     private readonly DataContainer _dataContainer;
+    private readonly ApplicationStateInfo _errors;
     private readonly bool _supportsCancel;
     private bool _cancel;
 
@@ -29,10 +31,12 @@ public class GarritixContextChargeMainContainerProxy : GarritixContextEngine2
     public GarritixContextChargeMainContainerProxy(
         ChargeMainContainer chargeMainContainer,
         DataContainer dataContainer,
+        ApplicationStateInfo errors,
         bool supportsCancel)
     {
         _chargeMainContainer = chargeMainContainer ?? throw new ArgumentNullException("chargeMainContainer");
         _dataContainer = dataContainer ?? throw new ArgumentNullException("dataContainer");
+        _errors = errors;
         _supportsCancel = supportsCancel;
     }
 
@@ -43,6 +47,8 @@ public class GarritixContextChargeMainContainerProxy : GarritixContextEngine2
     public ChargeMainContainer ChargeMainContainer { get => _chargeMainContainer; }
 
     public DataContainer DataContainer { get => _dataContainer; }
+
+    public ApplicationStateInfo Errors { get => _errors; }
 
     /// <summary>
     /// Reading is always allowed; setting throws NotSupportedException unless the proxy was built

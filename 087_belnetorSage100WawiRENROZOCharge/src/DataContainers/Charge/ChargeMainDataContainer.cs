@@ -394,7 +394,7 @@ public class ChargeMainDataContainer : DataContainer
 
             String sprocName = "belnetorChargeMainContainerProxyChargeToContainer";
             ApplicationStateInfo states = new ApplicationStateInfo();
-            GARRITIX.GarritixContextChargeMainContainerProxy context = new GARRITIX.GarritixContextChargeMainContainerProxy(bo, dto, false);
+            GARRITIX.GarritixContextChargeMainContainerProxy context = new GARRITIX.GarritixContextChargeMainContainerProxy(bo, dto, states, false);
             // Customization hook that runs after the standard mapping. It is given the business
             // object and the container and may change either of them.
             man.ExecuteGARRITIX2(sprocName, context);
@@ -543,7 +543,7 @@ public class ChargeMainDataContainer : DataContainer
 
             String sprocName = "belnetorChargeMainContainerProxyContainerToCharge";
             ApplicationStateInfo states = new ApplicationStateInfo();
-            GARRITIX.GarritixContextChargeMainContainerProxy context = new GARRITIX.GarritixContextChargeMainContainerProxy(bo, dto, false);
+            GARRITIX.GarritixContextChargeMainContainerProxy context = new GARRITIX.GarritixContextChargeMainContainerProxy(bo, dto, states, false);
             // Customization hook that runs after the standard mapping. It receives both the
             // business object and the container, so it can override values set above.
             man.ExecuteGARRITIX2(sprocName, context);
