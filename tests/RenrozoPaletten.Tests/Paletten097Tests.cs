@@ -37,6 +37,32 @@ namespace RenrozoPaletten.Tests
             Assert.NotEqual(DataActionResultStatus.Ok, ds.GetItem(new DataActionRequest { Key = "340123450000009999|2026" }).Status);
         }
 
+        // RNZ-43: an error the customization hook reports while pallet 340123450000001014 fills the screen's container, or
+        // the container the pallet, stops the filling.
+        [Fact]
+        public void VersandeinheitMainDataContainer_HookFehlerBrichtAb()
+        {
+            var man = PalDatabase.Open(NewFile("pal-ladungstraeger-seed.sql", "pal-097-seed.sql"));
+            var ve = VersandeinheitHelper.GetVersandeinheitMainContainer(man, 340123450000001014, 2026, false);
+            var dto = belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.VersandeinheitMainDataContainer.ToDataContainer(man, ve);
+            Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Register(new HookFehler());
+            try
+            {
+                Assert.Throws<ApplicationException>(() => belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers.VersandeinheitMainDataContainer.ToDataContainer(man, ve));
+                Assert.Throws<ApplicationException>(() => dto.FromDataContainer(man));
+            }
+            finally { Renlarex.OfficeLine.Shared.Customizing.GarritixDefinitionManager.Clear(); }
+        }
+
+        private class HookFehler : Renlarex.OfficeLine.Shared.Customizing.IGarritixCallback
+        {
+            public bool Entry(Renlarex.OfficeLine.Shared.Customizing.IGarritixContext context)
+            {
+                (context as belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.GARRITIX.GarritixContextVersandeinheitMainContainerProxy)?.Errors.AppendError(1, "Hook");
+                return true;
+            }
+        }
+
         // RNZ-43: 40 -> 30 pieces saved on the master screen are tracked as removal of the loaded 40 and re-entry of 30.
         [Fact]
         public void PalettenStamm_SaveEntnahmeMitGeladenemStand()

@@ -349,10 +349,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
 
                 //Standard GARRITIX pro Hauptentity ausführen
                 string garritix = "belnetorVersandeinheitMainContainerProxyVersandeinheitToContainer";
-                // asi is never passed to ExecuteGARRITIX2. The error and warning checks below test only
-                // this freshly created object.
+                // asi goes to the hook with the context; the checks below read what the hook reported.
                 var asi = new ApplicationStateInfo();
-                var dcmcontext = new GarritixContextVersandeinheitMainContainerProxy(bo, dto, false);
+                var dcmcontext = new GarritixContextVersandeinheitMainContainerProxy(bo, dto, asi, false);
 
                 // The hook runs after all fields and children are filled, so it can read the
                 // complete container or change it.
@@ -535,7 +534,7 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.DataContainers
                 //Standard GARRITIX pro Hauptentity ausführen
                 string garritix = "belnetorVersandeinheitMainContainerProxyContainerToVersandeinheit";
                 var asi = new ApplicationStateInfo();
-                var dcmcontext = new GarritixContextVersandeinheitMainContainerProxy(bo, dto, false);
+                var dcmcontext = new GarritixContextVersandeinheitMainContainerProxy(bo, dto, asi, false);
 
                 man.ExecuteGARRITIX2(garritix, dcmcontext);
 

@@ -1,6 +1,7 @@
 using belnetor.Sage100.Wawi.RENROZO.Paletten.Entities.Versandeinheiten;
 using Renlarex.Core.Data;
 using Renlarex.OfficeLine.Engine;
+using Renlarex.OfficeLine.Shared;
 using System;
 
 namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.GARRITIX
@@ -13,21 +14,24 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten.RealTimeData.GARRITIX
     {
         private readonly VersandeinheitMainContainer _versandeinheitMainContainer;
         private readonly DataContainer _dataContainer;
+        private readonly ApplicationStateInfo _errors;
         private readonly bool _supportsCancel;
         private bool _cancel;
 
-        public GarritixContextVersandeinheitMainContainerProxy(VersandeinheitMainContainer versandeinheitMainContainer, DataContainer dataContainer, bool supportsCancel)
+        public GarritixContextVersandeinheitMainContainerProxy(VersandeinheitMainContainer versandeinheitMainContainer, DataContainer dataContainer, ApplicationStateInfo errors, bool supportsCancel)
         {
             // Both objects are required; a null argument fails at construction instead of later
             // inside an extension.
             _versandeinheitMainContainer = versandeinheitMainContainer ?? throw new ArgumentNullException(nameof(versandeinheitMainContainer));
             _dataContainer = dataContainer ?? throw new ArgumentNullException(nameof(dataContainer));
 
+            _errors = errors;
             _supportsCancel = supportsCancel;
         }
 
         public VersandeinheitMainContainer VersandeinheitMainContainer => _versandeinheitMainContainer;
         public DataContainer DataContainer => _dataContainer;
+        public ApplicationStateInfo Errors => _errors;
 
         public bool Cancel
         {
