@@ -212,9 +212,9 @@ namespace belnetor.Sage100.Wawi.RENROZO.Paletten
                     {
                         PaletteSonderFreigabeData.ResetAllSonderfreigaben(conn, trans, command.Mandant, command.Versandeinheit, command.BelegJahr, command.Benutzer);
 
-                        // Removing the special releases still reports Sonderfreigabe here; the
-                        // status persisted by TrySet may differ when requery is requested.
-                        freigabestatus = FreigabeStatus.Sonderfreigabe;
+                        // Without its special releases the pallet is locked again; with requery TrySet
+                        // works the status out anew.
+                        freigabestatus = FreigabeStatus.Gesperrt;
                     }
                     break;
                 case FreigabeStatusCommand.ResetSperrgrund:

@@ -33,5 +33,29 @@ namespace RenrozoPaletten.Tests
                 Assert.Equal(((short)1, (short)6), pal);
             }
         }
+
+        // RNZ-20: a pallet given a special release (4) and then its special releases withdrawn, both without requery, ends
+        // locked (1), not special-released again.
+        [Fact]
+        public void ResetSonderfreigabe_PaletteGesperrt()
+        {
+            var file = PalDatabase.NewFile();
+            HostSession.Seed(file, new[] { Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "pal-sperren-seed.sql") });
+            using (var man = PalDatabase.Open(file))
+            {
+                short Set(belnetor.RENROZO.FreigabeStatusCommand cmd)
+                {
+                    new belnetor.Sage100.Wawi.RENROZO.Paletten.FreigabeManager(man).SetFreigabeStatus(new belnetor.RENROZO.Paletten.FreigabeCommandItem
+                    {
+                        Mandant = 1, Versandeinheit = 340123450000001014, BelegJahr = 2026, FreigabeStatusNeu = cmd, Grund = 1, GrundBezeichnung = "Kunde",
+                        Benutzer = "sa", StatusBenutzer = "sa", StatusDatum = DateTime.Now, ReQueryNewStatus = false
+                    });
+                    return man.MainDevice.RealConnection.QueryFirst<short>(
+                        "SELECT FreigabeStatus FROM abaPaletten WHERE Mandant = 1 AND Versandeinheit = 340123450000001014 AND Belegjahr = 2026", null, man.MainDevice.RealTransaction);
+                }
+                Assert.Equal(4, Set(belnetor.RENROZO.FreigabeStatusCommand.Sonderfreigabe));
+                Assert.Equal(1, Set(belnetor.RENROZO.FreigabeStatusCommand.ResetSonderfreigabe));
+            }
+        }
     }
 }
