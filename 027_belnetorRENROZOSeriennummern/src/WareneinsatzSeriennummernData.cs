@@ -252,12 +252,12 @@ $@"update w set ProzAnteilMengeFM = case isnull(MengeFMGesamt, 0) when 0 then 0 
     }
 
     /// <summary>
-    /// Finished-good details are loaded for the whole BelID, with no key filter. Material details
-    /// are restricted to the item's WEKeyValue.
+    /// Finished-good details are restricted to the item's KeyValue, material details to its
+    /// WEKeyValue.
     /// </summary>
     private static void LoadDetails(IDbConnection conn, IDbTransaction trans, short manId, WareneinsatzSeriennummernItem item)
     {
-        item.PpsDetailsFertigmeldungen.AddRange(WareneinsatzSeriennummernDetailsPpsData.Get(conn, trans, manId, WareneinsatzSeriennummerPpsRueckmeldungTyp.PpsRmTypFertigmeldung, new HashSet<int>() { item.BelID }, null));
+        item.PpsDetailsFertigmeldungen.AddRange(WareneinsatzSeriennummernDetailsPpsData.Get(conn, trans, manId, WareneinsatzSeriennummerPpsRueckmeldungTyp.PpsRmTypFertigmeldung, new HashSet<int>() { item.BelID }, item.KeyValue));
         item.PpsDetailsMaterial.AddRange(WareneinsatzSeriennummernDetailsPpsData.Get(conn, trans, manId, WareneinsatzSeriennummerPpsRueckmeldungTyp.PpsRmTypMaterial, new HashSet<int>() { item.BelID }, item.WEKeyValue));
     }
 }

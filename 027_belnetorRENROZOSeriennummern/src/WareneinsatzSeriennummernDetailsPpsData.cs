@@ -39,11 +39,12 @@ namespace belnetor.RENROZO.Seriennummern
         }
 
         /// <summary>
-        /// Upsert keyed on client and feedback ID only. The statement is built again on each call.
+        /// Upsert keyed on client, feedback ID and key, as one feedback holds a row per serial. The
+        /// statement is built again on each call.
         /// </summary>
         public static void Save(IDbConnection conn, IDbTransaction trans, WareneinsatzSeriennummernDetailsPpsItem item, WareneinsatzSeriennummerPpsRueckmeldungTyp rueckmeldungTyp)
         {
-            var clause = $"Mandant = @Mandant and RueckmeldungID = @RueckmeldungID";
+            var clause = $"Mandant = @Mandant and RueckmeldungID = @RueckmeldungID and KeyValue = @KeyValue";
             string statement = SqlBuilder.GetSqlUpsertString<WareneinsatzSeriennummernDetailsPpsItem>(conn, trans, GetTable(new[] { rueckmeldungTyp }), clause, null, null, false);
             conn.Execute(statement, item, trans);
         }

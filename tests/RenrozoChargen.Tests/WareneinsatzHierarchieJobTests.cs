@@ -42,6 +42,22 @@ namespace RenrozoChargen.Tests
             }
         }
 
+        // RNZ-12: the link N-01 <- P-A1 of order 5004 (two ovens in one feedback) loads only N-01's finished-good detail; its
+        // deep save keeps MengeFM 1 and leaves N-02's and P-A2's detail rows as they are.
+        [Fact]
+        public void SeriennummernGet_DeepSaveNurEigeneDetails()
+        {
+            using (var man = OpenChain())
+            {
+                var conn = man.MainDevice.RealConnection();
+                var item = WareneinsatzSeriennummernData.Get(conn, man.MainDevice.RealTransaction(), man.Id, new HashSet<int> { 5004 }, "S-400::0::P-A1", true).First(w => w.Seriennummer == "N-01");
+                Assert.Equal(new[] { "N-01" }, item.PpsDetailsFertigmeldungen.Select(d => d.Seriennummer).ToArray());
+                WareneinsatzSeriennummernData.Save(conn, man.MainDevice.RealTransaction(), item, "sa", true);
+                Assert.Equal(1m, man.Scalar<decimal>("select MengeFM from abaWareneinsatzSeriennummern where WareneinsatzID = @id", new { id = item.WareneinsatzID }));
+                Assert.Equal("N-01,N-02,P-A1,P-A2", man.Scalar<string>("select group_concat(Seriennummer) from (select Seriennummer from abaWareneinsatzSeriennummernDetailsFM where BelID = 5004 union all select Seriennummer from abaWareneinsatzSeriennummernDetailsMA where BelID = 5004 order by 1)"));
+            }
+        }
+
         // RNZ-20: the recursive lock of material batch M-10/M2 locks the batches made from it, on both levels.
         [Fact]
         public void ChargeSperren_RekursivSperrtDaraus()
