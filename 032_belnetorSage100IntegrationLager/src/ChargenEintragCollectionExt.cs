@@ -88,9 +88,9 @@ namespace belnetor.Sage100.Integration.Lager
         /// <returns></returns>
         public static ChargenEintrag GetIntersection(this ChargenEintragCollection chargen, ChargenEintrag charge)
         {
-            // Returns the matching entry itself, not a copy, and lowers its Menge to the minimum
-            // in place; e.g. stock 10 and requested 4 sets the stored entry to 4.
-            ChargenEintrag chg = chargen.FirstOrDefault(c => c.Charge.ToLower() == charge.Charge.ToLower());
+            // Returns a copy of the matching entry with Menge lowered to the minimum; e.g. stock 10
+            // and requested 4 gives 4, while the stored entry keeps 10.
+            ChargenEintrag chg = chargen.FirstOrDefault(c => c.Charge.ToLower() == charge.Charge.ToLower())?.Clone();
             if (chg == null)
                 return null;
             chg.Menge = Math.Min(chg.Menge, charge.Menge);
@@ -104,7 +104,7 @@ namespace belnetor.Sage100.Integration.Lager
         /// <returns></returns>
         public static ChargenEintragCollection GetIntersection(this ChargenEintragCollection chargen, ChargenEintragCollection chargen1)
         {
-            // The result holds references to entries of chargen, which have been reduced in place.
+            // The result holds reduced copies of entries of chargen, which stay as they are.
             // Entries of chargen1 with no match are dropped.
             ChargenEintragCollection result = new ChargenEintragCollection();
 

@@ -125,6 +125,16 @@ namespace Lager.Tests
             Assert.Empty(lagerPos.ToMengePositionItem(true, true).Chargen);
         }
 
+        // CORE-35: the intersection of a batch stock with a smaller request gives the smaller quantity and leaves the stock as it is.
+        [Fact]
+        public void ChargenIntersection_LaesstBestandUnveraendert()
+        {
+            var bestand = new ChargenEintragCollection { new ChargenEintrag { Charge = "CH-1", Menge = 10 }, new ChargenEintrag { Charge = "CH-2", Menge = 5 } };
+            var schnitt = bestand.GetIntersection(new ChargenEintragCollection { new ChargenEintrag { Charge = "CH-1", Menge = 4 } });
+            Assert.Equal(new[] { "CH-1:4" }, schnitt.Select(c => c.Charge + ":" + c.Menge.ToString("0")).ToArray());
+            Assert.Equal(new[] { "CH-1:10", "CH-2:5" }, bestand.Select(c => c.Charge + ":" + c.Menge.ToString("0")).ToArray());
+        }
+
         // 032 rules: no booking for a zero quantity or a transfer to the same bin; a reference longer than 31 characters
         // stops the whole job and nothing is booked.
         [Fact]
