@@ -7,6 +7,7 @@ using RenlarexHost;
 using Renlarex.OfficeLine.Engine;
 using Renlarex.OfficeLine.Wawi.Tools;
 using Xunit;
+using Res = belnetor.Sage100.Integration.Reservierung.Items;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
@@ -183,6 +184,28 @@ namespace Reservierungen.Tests
                 var pos = beleg.Positionen.First(p => p.Artikelnummer == "A-100");
                 ReservierungDataAbf.GetAbf(man, pos).First(r => r.Charge == "CH-1").MengeLager = 2;
                 Assert.Equal(6m, belnetor.Sage100.Integration.Reservierung.Helper.ReservierungsFunctions.GetReservierungenAbf(pos, true).First(r => r.Charge == "CH-1").MengeLager);
+            }
+        }
+
+        // RES-01: keying a document whose variable bill of materials holds a variable part of two parts leaves each inner
+        // part's reservation with its own part id, so the part finds it again.
+        [Fact]
+        public void UpdateKeys_VariableStuecklisteInVariablerStueckliste()
+        {
+            using (var man = HostSession.Open(NewDatabase()))
+            {
+                var beleg = new Renlarex.OfficeLine.Wawi.BelegEngine.Beleg(man, Erfassungsart.Verkauf);
+                var pos = beleg.Positionen.Add(new Renlarex.OfficeLine.Wawi.BelegEngine.BelegPosition(beleg) { Handle = 9001, Stuecklistentyp = Stuecklistentyp.VariableStueckliste, MengeBasis = 2 });
+                var aussen = new Renlarex.OfficeLine.Wawi.BelegEngine.BelegStueckliste { Parent = pos, Handle = 9101, Stuecklistentyp = Stuecklistentyp.VariableStueckliste, MengeBasis = 2, Stuecklisten = new Renlarex.OfficeLine.Wawi.BelegEngine.BelegStuecklisteCollection() };
+                pos.Stueckliste.Add(aussen);
+                foreach (var handle in new[] { 9201, 9202 })
+                {
+                    var innen = new Renlarex.OfficeLine.Wawi.BelegEngine.BelegStueckliste { Parent = pos, Handle = handle, MengeBasis = 1 };
+                    aussen.Stuecklisten.Add(innen);
+                    ReservierungDataAbf.SetAbf(man, innen, new Res.ReservierungenList { new Res.Reservierung { Artikelnummer = "A-100", MengeLager = 1 } });
+                }
+                ReservierungDataAbf.UpdateKeys(man, beleg);
+                Assert.Equal(new int?[] { 9201, 9202 }, aussen.Stuecklisten.Select(s => ReservierungDataAbf.GetAbf(man, s).Single().BelPosStId).ToArray());
             }
         }
 

@@ -691,8 +691,8 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
                 {
                     foreach (var stck in pos.Stueckliste)
                     {
-                        // Collects the part lists recursively and keys them under this part.
-                        var resList = GetReservierungenList(man, stck);
+                        // Keys this part's own list; nested parts key their own lists below.
+                        var resList = GetAbf(man, stck);
                         UpdateKeys(man, stck, resList);
                     }
                 }
@@ -738,10 +738,10 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
             //verarbeitet VAR-Stückl in VAR-Stückl
             if (stck.Stuecklistentyp == Stuecklistentyp.VariableStueckliste)
             {
-                // Nested parts are keyed first. The final part id assignment below then overwrites
-                // the BelPosStId they set on the same list.
+                // Nested parts are keyed first, each with its own list, so they keep their own part
+                // id.
                 foreach (var stck1 in stck.Stuecklisten)
-                    UpdateKeys(man, stck1, resList);
+                    UpdateKeys(man, stck1, GetAbf(man, stck1));
             }
             // The parent line keys come first, then every reservation is bound to this part's
             // stored or new handle.
