@@ -209,6 +209,19 @@ namespace Reservierungen.Tests
             }
         }
 
+        // RES-02: an unsaved reservation of 3 on a stock-reducing line is counted in the document total and taken off the
+        // used figure again for the line's own row (used 2 in the database), whatever the reserved figure (0).
+        [Fact]
+        public void SynchWithExistingReservierung_UnsavedReducingReservation()
+        {
+            var info = new Res.ReservierungInfo { Charge = "CH-1", ReservationUsed = 2 };
+            var res = new Res.Reservierung { Artikelnummer = "A-100", Charge = "CH-1", MengeLager = 3 };
+            typeof(ReservierungInfoData).GetMethod("SynchWithExistingReservierung", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static)
+                .Invoke(null, new object[] { belnetor.Sage100.Integration.Reservierung.Const.Enums.ReservierungWirkung.Bestandsreduzierung, new Res.ReservierungenInfoList { info },
+                    new Res.ReservierungenList { res }, new Res.ReservierungenList(), new System.Collections.Generic.List<Res.Reservierung> { res }, new System.Collections.Generic.List<Res.Reservierung>() });
+            Assert.Equal(2m, info.ReservationUsed);
+        }
+
         // RES-04: the document proxy loaded (host id 167) gives every position its reservations and their info list.
         [Fact]
         public void ProxyVerkaufsBelegLoad_FillsInfoList()

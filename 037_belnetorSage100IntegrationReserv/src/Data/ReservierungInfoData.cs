@@ -516,13 +516,13 @@ namespace belnetor.Sage100.Integration.Reservierung.Data
 
                         resInfo.ReservierungsId = res.ReservierungsId;
                         // An id of 0 means the reservation is not stored yet. Its quantity is
-                        // removed only while the reserved figure covers it, so it does not go
-                        // below zero.
+                        // removed only while the reserved or used figure covers it, so that
+                        // figure does not go below zero.
                         if (res.ReservierungsId == 0)//Wenn abaReservierungen-Eintrag da ist oder hier geschrieben wird dann ist schon noch temporär, wird nämlich oben schon geholt aber in den Listen und Tabellen ist noch alles richtig und es soll auch nicht gesynct werden
                         {
                             if (wirkung == ReservierungWirkung.Bestandserhöhung && resInfo.Reserved >= res.MengeLager.GetValueOrDefault())
                                 resInfo.Reserved -= res.MengeLager.GetValueOrDefault();
-                            if (wirkung == ReservierungWirkung.Bestandsreduzierung && resInfo.Reserved >= res.MengeLager.GetValueOrDefault())
+                            if (wirkung == ReservierungWirkung.Bestandsreduzierung && resInfo.ReservationUsed >= res.MengeLager.GetValueOrDefault())
                                 resInfo.ReservationUsed -= res.MengeLager.GetValueOrDefault();
 
                         }
