@@ -169,7 +169,8 @@ namespace belnetor.Mde.Next.Data
                                   when 3 then a.DezimalstellenLager end Dezimalstellen
                               , isnull(@mengeart, 0) as Mengeart
                               , ab.LagerplatzId
-                              , ab.Verfallsdatum";
+                              , ab.Verfallsdatum
+                              , ab.MengeBasis";
             if(DatabaseState.HasRvb)
                 sql += ", ab.FreigabeStatus ";
             else
@@ -185,18 +186,18 @@ namespace belnetor.Mde.Next.Data
             var bestand = new MengePosition { LagerPlatzId = platzId };
             foreach (var item in items)
             {
-                // Batch takes precedence over serial number; rows with neither add to MengeBasis,
-                // though the amount is already in the requested unit.
+                // Batch takes precedence over serial number; rows with neither add to MengeBasis.
+                // Both take the base quantity, whatever unit Bestand is in.
                 if (!string.IsNullOrWhiteSpace(item.Charge))
                 {
-                    bestand.AddCharge(item.Charge, item.Bestand);
+                    bestand.AddCharge(item.Charge, item.MengeBasis);
                 }
                 else if (!string.IsNullOrWhiteSpace(item.Seriennummer))
                 {
                     bestand.AddSerienNr(item.Seriennummer);
                 }
                 else
-                    bestand.MengeBasis += item.Bestand;
+                    bestand.MengeBasis += item.MengeBasis;
             }
             return bestand;
         }

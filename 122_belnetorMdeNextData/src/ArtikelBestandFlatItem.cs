@@ -10,6 +10,7 @@ namespace belnetor.Mde.Next.Data
     internal class ArtikelBestandFlatItem
     {
         public decimal Bestand { get; set; }
+        public decimal MengeBasis { get; set; }
         public string Charge { get; set; }
         public decimal ChargeBestand { get; set; }
         public string Seriennummer { get; set; }

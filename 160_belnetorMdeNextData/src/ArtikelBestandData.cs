@@ -11,6 +11,8 @@ namespace belnetor.MdeNext.Data
     {
         public decimal Bestand { get; set; }
 
+        public decimal MengeBasis { get; set; }
+
         public string Charge { get; set; }
 
         public decimal ChargeBestand { get; set; }
@@ -166,7 +168,7 @@ namespace belnetor.MdeNext.Data
                         "                          when 2 then a.DezimalstellenVK" +
                         "                          when 3 then a.DezimalstellenLager end Dezimalstellen, " +
                         "                          isnull(@mengeart, 0) as Mengeart ," +
-                        "                          ab.LagerplatzId, ab.Verfallsdatum";
+                        "                          ab.LagerplatzId, ab.Verfallsdatum, ab.MengeBasis";
 
             sql += DatabaseState.HasRvb ? ", ab.FreigabeStatus " : ", 3 as FreigabeStatus ";
 
@@ -185,7 +187,7 @@ namespace belnetor.MdeNext.Data
                 // batch stock.
                 if(!String.IsNullOrWhiteSpace(data.Charge))
                 {
-                    lagerPlatzBestand.AddCharge(data.Charge, data.Bestand);
+                    lagerPlatzBestand.AddCharge(data.Charge, data.MengeBasis);
                     // The lookup uses the lower-cased batch, so keys match without regard to case.
                     lagerPlatzBestand.Chargen[data.Charge.ToLower()].ErstelltDatum = data.ErstelltDatum;
                 }
@@ -196,9 +198,9 @@ namespace belnetor.MdeNext.Data
                 }
                 else
                 {
-                    // Only rows without batch or serial number go into MengeBasis, though the
-                    // value is in the unit chosen by mengeart.
-                    lagerPlatzBestand.MengeBasis += data.Bestand;
+                    // Only rows without batch or serial number go into MengeBasis, with their
+                    // base quantity.
+                    lagerPlatzBestand.MengeBasis += data.MengeBasis;
                 }
             }
             return lagerPlatzBestand;

@@ -27,5 +27,23 @@ namespace MdeNextAppData.Tests
 
             Assert.Equal(7, Assert.Single(list).ReferenzBelID);
         }
+
+        [Fact]
+        public void Bin_stock_asked_in_the_sales_unit_keeps_base_quantities()
+        {
+            // SQL Server stand-in on a fresh file: the article (sold in dozens) and the stock view as tables
+            using var conn = new System.Data.SqlClient.SqlConnection($"Server={System.IO.Directory.CreateTempSubdirectory("mdeapp").FullName};Database=t");
+            conn.Execute(@"create table ELBELORArtikel (Mandant smallint, Artikelnummer varchar(255), UmrechnungsfaktorVK decimal(19,6), UmrechnungsfaktorVPVK decimal(19,6),
+                UmrechnungsFaktorLME decimal(19,6), Basismengeneinheit varchar(255), Verkaufsmengeneinheit varchar(255), VerpackungseinheitVK varchar(255),
+                Lagermengeneinheit varchar(255), DezimalstellenBasis smallint, DezimalstellenVK smallint, DezimalstellenLager smallint)");
+            conn.Execute(@"create table abavwMdeArtikelBestand (Mandant smallint, LagerPlatzId int, Artikelnummer varchar(255), AuspraegungID int, Charge varchar(255),
+                Seriennummer varchar(255), MengeBasis decimal(21,8), Verfallsdatum datetime, FreigabeStatus smallint)");
+            conn.Execute("insert into ELBELORArtikel (Mandant, Artikelnummer, UmrechnungsfaktorVK) values (1, 'K-12', 12)");
+            conn.Execute("insert into abavwMdeArtikelBestand (Mandant, LagerPlatzId, Artikelnummer, AuspraegungID, Charge, MengeBasis) values (1, 12, 'K-12', 0, null, 24), (1, 12, 'K-12', 0, 'C1', 12)");
+
+            var stock = ArtikelBestandData.GetArtikelLagerplatzBestand(conn, null, 1, 12, "K-12", 0, 1);
+
+            Assert.Equal((36m, 12m), (stock.MengeBasis, stock.Chargen["c1"].Menge));
+        }
     }
 }

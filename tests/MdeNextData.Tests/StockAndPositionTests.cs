@@ -25,6 +25,20 @@ public class StockAndPositionTests
     }
 
     [Fact]
+    public void Bin_stock_asked_in_the_sales_unit_keeps_base_quantities()
+    {
+        using var db = new Database();
+        using var conn = db.Open();
+        conn.Execute("insert into ELBELORArtikel (Mandant, Artikelnummer, UmrechnungsfaktorVK) values (1, 'K-12', 12)");
+        conn.Execute(@"insert into ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand)
+                       values (1, 1, 12, 'K-12', 0, null, 24), (1, 2, 12, 'K-12', 0, 'C1', 12)");
+
+        var stock = ArtikelBestandData.GetArtikelLagerplatzBestand(conn, null, 1, 12, "K-12", 0, 1);
+
+        Assert.Equal((36m, 12m), (stock.MengeBasis, stock.Chargen["c1"].Menge));
+    }
+
+    [Fact]
     public void Storage_place_cache_of_a_second_client_holds_that_clients_places()
     {
         using var db = new Database();
