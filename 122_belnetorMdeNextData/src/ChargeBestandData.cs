@@ -19,7 +19,8 @@ namespace belnetor.Mde.Next.Data
             int auspraegungId = Convert.ToInt32(prms["AuspraegungId"]);
             var platzId = Convert.ToInt32(prms["PlatzId"]);
             var mandant = Convert.ToInt16(prms["Mandant"]);
-            // FreigabeStatus is optional; when the key is absent the status stays null.
+            // FreigabeStatus is optional; when the key is absent the status stays null and batches
+            // of every status are read.
             var freigabeStatus = prms.ContainsKey("FreigabeStatus")
                 ? (ZulassigeFreigabeStatus?) (ZulassigeFreigabeStatus)Convert.ToInt32(prms["FreigabeStatus"])
                 : null;
@@ -52,6 +53,8 @@ namespace belnetor.Mde.Next.Data
             stmt += @" where b.Mandant = @mandant and b.Artikelnummer = @artikel and b.AuspraegungID = @auspraegungId";
             if (platzId != 0)
                 stmt += " and b.lagerplatzid = @platzId";
+            if (status.HasValue)
+                stmt += DatabaseState.HasRvb ? " and b.FreigabeStatus = @status" : " and 3 = @status";
             stmt += " group by b.Mandant, b.Artikelnummer, b.AuspraegungID, b.Charge, b.Verfallsdatum";
             if (platzId != 0)
                 stmt += ", b.lagerplatzid";
@@ -59,7 +62,7 @@ namespace belnetor.Mde.Next.Data
                 stmt += ", c.USER_ErstelltDatum, c.USER_ChargeExtern, b.FreigabeStatus";
 
             return conn.Query<ChargeBestandItem>(stmt,
-                new { mandant, artikel = artikel, auspraegungId = auspraegungId, platzId = platzId }, trans);
+                new { mandant, artikel = artikel, auspraegungId = auspraegungId, platzId = platzId, status }, trans);
         }
         /// <summary>
         /// Starts from ELBELORChargen and left-joins stock, so a requested batch with no stock still
