@@ -102,6 +102,7 @@ namespace belnetor.Mde.Next.Data
                     bestand.Add(item.Kurzbezeichnung, new ArtikelBestandItem
                     {
                         Chargen = new List<ChargeBestandItem>(),
+                        Seriennummern = new List<SeriennummerItem>(),
                         Artikelnummer = artikelnummer,
                         AuspraegungId = auspraegungId,
                         LagerplatzId = item.LagerPlatzId,
@@ -133,8 +134,6 @@ namespace belnetor.Mde.Next.Data
                 
                 if (!string.IsNullOrWhiteSpace(item.Seriennummer))
                 {
-                    // Assumes the item type initializes Seriennummern, as only Chargen is set
-                    // here.
                     current.Seriennummern.Add(new SeriennummerItem
                     {
                         Artikelnummer = current.Artikelnummer,
