@@ -47,6 +47,22 @@ namespace MdeFreigabe.Tests
             }
         }
 
+        // TASK-06: a settings row without a batch mode (NULL) refills as one without batch selection
+        [Fact]
+        public void Settings_without_batch_mode_still_refill()
+        {
+            using (var man = Open())
+            {
+                man.MainDevice.ConnectionAdoNet.RealConnection.Execute("UPDATE abaMdeKommLagerEinstellungen SET ChargenMhdModus = NULL WHERE Id = 1");
+                var job = new BelegfreigabeKommLagerJob(man, new List<int> { 1 });
+                job.Execute();
+
+                Assert.Equal(0, job.Errors.NumberOfErrors);
+                Assert.Equal(1L, man.MainDevice.ConnectionAdoNet.RealConnection.ExecuteScalar<long>(
+                    "SELECT COUNT(*) FROM abaMdeBelege WHERE MdeBelegkennzeichen = 'KLF' AND IstSollBeleg = -1"));
+            }
+        }
+
         // TASK-06 (rule): the refill run of a settings row without a target store is refused by its check; the job queues
         // the error as a mail to the address of the row and reports it.
         [Fact]

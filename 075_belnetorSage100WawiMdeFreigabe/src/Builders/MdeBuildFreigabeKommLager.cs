@@ -251,8 +251,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
         #region PrivateMethods
 
         /// <summary>
-        /// Maps the stored settings onto a new refill run; nullable flags default to false or zero,
-        /// except ChargenMhdModus, whose Value throws when it is null.
+        /// Maps the stored settings onto a new refill run; nullable flags default to false or zero.
         /// </summary>
         private belnetor.OfficeLine.Wawi.MDE.MdeKommLagerFuellen GetKommLagerFuellen(MdeKommLagerProperty item)
         {
@@ -265,7 +264,7 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
             cLager.ModeMengenBerechnung = (belnetor.OfficeLine.Wawi.MDE.MdeKommLagerFuellen.MdeKommLagerCalcMode)item.MengeberechnungModus;
             cLager.AuffuellenAufLagerbestandsgrenzeMaximum = item.AuffuellenAufLagerbestandsgrenze.GetValueOrDefault();
 
-            cLager.ChargenMode = (belnetor.OfficeLine.Wawi.MDE.MdeKommLagerFuellen.MdeKommissionierlagerChargenMode)item.ChargenMhdModus.Value;
+            cLager.ChargenMode = (belnetor.OfficeLine.Wawi.MDE.MdeKommLagerFuellen.MdeKommissionierlagerChargenMode)item.ChargenMhdModus.GetValueOrDefault();
 
             cLager.FreigabeStatusZulaessigModusZiellager = (int)item.FreigabeStatusZulaessigModusZiellager.GetValueOrDefault();
 
