@@ -182,6 +182,21 @@ namespace Etikettierung.Tests
             Assert.True(fa.GarritixProperties.IntegerValues["belnetorEtikettierungDruckjobId"] > 0);
         }
 
+        // ETI-07: the order's label of an article with batch obligation 1 carries the order's batch
+        [Fact]
+        public void ProductionOrderLabelCarriesTheBatchOfAnArticleWithBatchObligationOne()
+        {
+            var man = EtiDatabase.Open("vpps10.sql", "eti-pps.sql");
+            man.MainDevice.GenericConnection.ExecuteNonQuery("UPDATE ELBELORArtikel SET Chargenpflicht = 1 WHERE Mandant = 1 AND Artikelnummer = 'P-100'");
+            man.MainDevice.GenericConnection.ExecuteNonQuery("UPDATE ELBELORPpsFaBelege SET USER_ChargePalVorlage = 'CH-81' WHERE Mandant = 1 AND BelID = 1001");
+            var fa = new Renlarex.OfficeLine.Pps.Fertigungsauftrag.Beleg(man);
+            Assert.True(fa.Load(1001));
+
+            var item = new DruckArtikelItem(man.MainDevice.ConnectionAdoNet.RealConnection, man.MainDevice.ConnectionAdoNet.RealTransaction).Get(man, fa, "sa", EtikettModes.Menu);
+            Assert.Equal("CH-81", item.ChargeSeriennummer);
+            Assert.Equal(1, item.ChargeSeriennummerModus);
+        }
+
         // ETI-23
         [Fact]
         public void BackgroundJobPrintsThePendingLabelsOnce()

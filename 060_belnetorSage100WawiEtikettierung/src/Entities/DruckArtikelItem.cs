@@ -783,10 +783,10 @@ namespace belnetor.Sage100.Wawi.Etikettierung.Entities
 			druckArtikelItem.WkzEW = null;
 			druckArtikelItem.ChargeSeriennummerModus = 0;
 
-            // A batch is printed only for articles whose batch obligation has this value, and only
+            // A batch is printed only for articles whose batch obligation is 1 or 3, and only
             // when the order carries a non-blank "USER_ChargePalVorlage". The expiry date is then
             // taken from the stored batch, if one exists.
-            if (artikelItem.ChargenpflichtValue == 3 || artikelItem.ChargenpflichtValue == 3)
+            if (artikelItem.ChargenpflichtValue == 1 || artikelItem.ChargenpflichtValue == 3)
             {
                 if (beleg.UserDefinedFields.Any(p => p.Name == "USER_ChargePalVorlage"))
                 {
