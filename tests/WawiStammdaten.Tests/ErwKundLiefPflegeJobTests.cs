@@ -96,6 +96,29 @@ namespace WawiStammdaten.Tests
             }
         }
 
+        // EKL-04: in invoice-recipient mode a sales document with its own invoice recipient D200 takes the text blocks of
+        // D200's group (G2), not of the ordering customer D100's group.
+        [Fact]
+        public void TextbausteineKonto_RecipientModeUsesRecipientGroup()
+        {
+            using (var man = WawiStammdatenDatabase.Open(WawiStammdatenDatabase.NewFile("ekl.sql")))
+            {
+                man.MainDevice.Execute("INSERT INTO ELBELORKontokorrent (Kto, KtoArt, Mandant, Matchcode, Adresse, IstGesperrt, Aktiv, Gruppe) VALUES ('D200', 'D', 1, 'Kunde Huber', 100, 0, -1, 'G2')");
+                man.MainDevice.Execute("INSERT INTO ELBELORTextbausteine (Mandant, Textbaustein, Sprache, Klasse, [Text]) VALUES (1, 'GRUPPE2', 'D', 1, 'Text der Gruppe G2')");
+                man.MainDevice.Execute("INSERT INTO abaTextbausteineKto (Mandant, Textbaustein, Kto, Belegkennzeichen, Gruppe, Art, Prio) VALUES (1, 'GRUPPE2', '*', '*', 'G2', 1, 2)");
+                var auftrag = new Beleg(man, Erfassungsart.Verkauf);
+                auftrag.Load(1);
+                auftrag.SetAbweichendesRechnungsKonto("D200", false);
+                using (var reader = belnetor.Sage100.Wawi.ErwKundLiefPflege.Data.TextbausteineData.OpenTextbausteineKontoReader(man, auftrag, "D",
+                    belnetor.Sage100.Wawi.ErwKundLiefPflege.Konstanten.TextbausteineKundenModes.TextbausteineKundenModeRechnungsempfaenger,
+                    belnetor.Sage100.Wawi.ErwKundLiefPflege.Konstanten.TextBausteinQuellen.Belnetor))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Text der Gruppe G2", reader.GetString("Text"));
+                }
+            }
+        }
+
         // EKL-06: the service call sets the supplier's order unit on the selected purchase position: unit, reference
         // data, price and base quantity from abaArtikelLieferantMengeneinheiten; the same unit again, or one the supplier
         // does not have, leaves the position as it is.

@@ -289,6 +289,7 @@ namespace belnetor.Sage100.Wawi.ErwKundLiefPflege.Data
                     else if (!Info.IsNullOrEmpty(beleg.VKRechnungsempfaenger))
                     {
                         sbClause2.Append("(abaTextbausteineKto.Kto = @VKRechnungsempfaenger OR abaTextbausteineKto.Kto = '*')");
+                        sKontoGruppe = LookupKontokorrentGruppe(man, beleg.VKRechnungsempfaenger);
                     }
                     else
                     {
