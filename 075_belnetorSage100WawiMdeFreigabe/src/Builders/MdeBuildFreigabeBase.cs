@@ -134,9 +134,8 @@ namespace belnetor.Sage100.Wawi.Mde.Freigabe.Builders
             if (!MdeBuildFreigabeConfig.CreateSemaphore)
                 return true;
 
-            // Only commas split the list here, so a list separated by semicolons is locked as a
-            // single entry.
-            var belIds = mdeFreigabeKey.BelIdList.Split(',').ToList();
+            // Commas and semicolons split the list here, so each document is locked on its own.
+            var belIds = mdeFreigabeKey.BelIdList.Split(',', ';').ToList();
             try
             {
                 foreach (var belId in belIds)
