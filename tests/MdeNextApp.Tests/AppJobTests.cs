@@ -49,6 +49,24 @@ namespace MdeNextApp.Tests
         const string SavedPositions = "select p.Artikelnummer, p.Menge, p.LagerPlatzID, b.MdeBelegkennzeichen, b.Bearbeiter from abaMdeBelegePositionen p "
             + "join abaMdeBelege b on b.MdeBelID = p.MdeBelID and b.MachineID = p.MachineID where p.MachineID = 'HEADLESS-01' and p.Menge = @menge";
 
+        // The builders' own target-document pick (RequestZiellisteId), reached through a derived builder.
+        sealed class LagerZielliste(INavigation nav, MdeBelegartenItem art) : MdeBelegBuilderLager(nav, art) { public Task<bool> Pick() => RequestZiellisteId(); }
+        sealed class SonderZielliste(INavigation nav, MdeBelegartenItem art) : MdeBelegBuilderSonder(nav, art) { public Task<bool> Pick() => RequestZiellisteId(); }
+
+        [Fact]
+        public async Task TargetDocumentListClosedWithBackPicksNothing()
+        {
+            var types = await app.WaitFor<BelegartPage>();
+            var um = ((IEnumerable)types.FindByName<ListView>("ListBelegart").ItemsSource).Cast<BelegartViewItem>().Single(i => i.Belegart.Kennzeichen == "UM").Belegart;
+            foreach (var pick in new Func<Task<bool>>[] { new LagerZielliste(types.Navigation, um).Pick, new SonderZielliste(types.Navigation, um).Pick })
+            {
+                var picked = pick();
+                (await app.WaitFor<SearchableSelectItemPage>()).SendBackButtonPressed();
+                Assert.False(await picked);
+                await app.WaitFor<BelegartPage>();
+            }
+        }
+
         [Fact]
         public async Task StockMovementCapturesAPositionAndSavesItOnTheServer()
         {

@@ -113,7 +113,7 @@ namespace belnetor.Mde.Next.Builders
         
         /// <summary>
         /// Lets the user search and pick a target document, then loads it in full; returns false
-        /// when it cannot be loaded.
+        /// when none is picked or it cannot be loaded.
         /// </summary>
         protected virtual async Task<bool> RequestZiellisteId() {
             DataTemplate itemTemplate = Application.Current.Resources["SollBeleg"] as DataTemplate;
@@ -155,6 +155,7 @@ namespace belnetor.Mde.Next.Builders
 
             var sollBelegItem = await _navigation
                 .NavigateToListSearchable<MdeBelegListItem>(viewModel, autoReturnIfOneDataRecord: false);
+            if (sollBelegItem == null) return false;
 
             var sollBeleg = await new MdeBelegDataProvider(_navigation)
                 .GetSollBeleg(sollBelegItem.SessionID, sollBelegItem.MachineID, sollBelegItem.MdeBelID);

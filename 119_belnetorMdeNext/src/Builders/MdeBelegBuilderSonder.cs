@@ -156,6 +156,7 @@ namespace belnetor.Mde.Next.Builders
             };
 
             var sollBelegItem = await _navigation.NavigateToListSearchable(viewModel);
+            if (sollBelegItem == null) { return false; }
             var sollBeleg = await new MdeBelegDataProvider(_navigation).GetSollBeleg(sollBelegItem.SessionID, sollBelegItem.MachineID, sollBelegItem.MdeBelID);
 
             // A null result from the provider counts as no selection.
