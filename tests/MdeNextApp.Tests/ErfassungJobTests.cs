@@ -170,6 +170,27 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task LineDeleteIconDeletesItsOwnLineNotTheSelectedOne()
+        {
+            var vm = await Capture("EXP", "EX-01", "EX-1", "5");
+            await app.EnterPosition(vm, "EX-01", "EX-2", "95");   // the quantity the type suggests
+            vm.ShowPositionsCommand.Execute(null);
+            var list = (BelegPositionenViewModel)(await app.WaitFor<BelegPositionenPage>()).BindingContext;
+            var ist = list.MdeBelegPositionsGroupsShown.Single(g => g.Key == "ist");
+            list.SelectedObject = ist.Single(p => p.Artikelnummer == "EX-1");
+            var line = ist.Single(p => p.Artikelnummer == "EX-2");
+            line.DeletePositionCommand.Execute(line);   // the line's delete icon: its cell passes the line
+            await Task.Delay(500);
+            Assert.Equal("EX-1", ist.Single().Artikelnummer);
+            list.AddNewPositionCommand.Execute(null);
+            var page = await app.WaitFor<ErfassungPositionenPage>();
+            await Task.Delay(1000);
+            page.SendBackButtonPressed();   // the capture is given up
+            await AppFixture.ConfirmYes();
+            await app.WaitFor<BelegartPage>();
+        }
+
+        [Fact]
         public async Task ArticleSearchPositionListDetailsAndHeaderInfo()
         {
             // first position: EX-1 scanned; second: the article picked from the search list

@@ -63,7 +63,7 @@ namespace belnetor.Mde.Next.ViewModels
             _mdeBuilder = mdeBuilder;
             FilterCaption = AppResources.CaptionFilter;
 
-            DeletePositionCommand = new AsyncCommand(doDeleteItem);
+            DeletePositionCommand = new AsyncCommand<BelegPositionViewModel>(doDeleteItem);
             AddNewPositionCommand = new AsyncCommand(doAddNewItem);
             ItemSelectedCommand = new AsyncCommand(doItemSelected);
 
@@ -204,11 +204,11 @@ namespace belnetor.Mde.Next.ViewModels
         public ICommand DeletePositionCommand { get; set; }
         public IAsyncCommand ItemSelectedCommand { get; set; }
 
-        async Task doDeleteItem()
+        async Task doDeleteItem(BelegPositionViewModel item)
         {
             try
             {
-                var affected = await _mdeBuilder.DeletePosition(SelectedObject.MdeBelegPosition);
+                var affected = await _mdeBuilder.DeletePosition((item ?? SelectedObject).MdeBelegPosition);
 
                 // Deleting one line can remove several of them, so every shown recorded line whose
                 // position object is among the affected ones is removed. This assumes a group with
