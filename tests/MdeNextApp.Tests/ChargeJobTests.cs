@@ -64,6 +64,35 @@ namespace MdeNextApp.Tests
         }
 
         [Fact]
+        public async Task CheckedAnalysisKeepsItsValueWhenTheFirstSubmitIsRefused()
+        {
+            var vm = await app.OpenCapture("SUBCH");
+            await app.EnterPosition(vm, "SUB-01", "SUB-CB", "2", wait: 0);
+            var chargen = (ChargeBestandViewModel)(await app.WaitFor<ChargenPage>()).BindingContext;
+            chargen.ChargeBestands.Single(c => c.Charge.Charge == "SUB-C3").SwithViewCommand.Execute(null);
+            var charge = (ChargeBestandItemViewModel)(await app.WaitFor<ChargePage>()).BindingContext;
+            charge.MengeShown = "2";
+            charge.SetMengeCommand.Execute(null);
+            // the box is checked and the required number left empty: refused; the number typed, submitted again
+            var page = await app.WaitFor<ChargenAnalysenPage>();
+            var fields = page.FindByName<StackLayout>("UserStack").Children;
+            fields.OfType<belnetor.Mde.Next.Controls.IconedCheckBox>().Single().Checked = true;
+            await ((MvvmHelpers.Commands.AsyncCommand)page.SubmitCommand).ExecuteAsync();
+            Assert.IsType<ChargenAnalysenPage>(app.Top);
+            fields.OfType<belnetor.Mde.Next.Controls.IconedEntry>().Single().Text = "4";
+            page.SubmitCommand.Execute(null);
+            await app.WaitFor<ChargenPage>();
+            await Task.Delay(300);
+            chargen.SubmitCommand.Execute(null);
+            await Save(vm);
+
+            using var server = app.Server();
+            var werte = server.Query<decimal>("select a.IstwertNum from abaMdeBelegePositionenReferenzChAnalysen a join abaMdeBelegePositionen p on p.MachineID = a.MachineID "
+                + "and p.MdeBelID = a.MdeBelID and p.MdeBelPosID = a.MdeBelPosID where p.Artikelnummer = 'SUB-CB' order by a.MerkmalID").ToList();
+            Assert.Equal(new[] { -1m, 4m }, werte);   // checked is stored as -1
+        }
+
+        [Fact]
         public async Task SerialCaptureRefusesASerialInStockAndBooksNewOnes()
         {
             var vm = await app.OpenCapture("SUBSN");

@@ -18,6 +18,24 @@ INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, Nks, Type, Nul
 GO
 INSERT INTO abaArtikelAnalysenMerkmale (Mandant, Artikelnummer, MerkmalID, AuspraegungID, SollwertNum, MDE, Aktiv) VALUES (1, 'SUB-CH', 901, 0, 12, -1, -1)
 GO
+-- Batch-managed article SUB-CB with batch SUB-C3 (4 on SUB-01), a yes/no characteristic and a required number.
+INSERT INTO ELBELORArtikel (Artikelnummer, Mandant, Bezeichnung1, Matchcode, Basismengeneinheit, Lagermengeneinheit, Verkaufsmengeneinheit, DezimalstellenBasis, Chargenpflicht, Nachweispflicht, Lagerfuehrung, Aktiv)
+VALUES ('SUB-CB', 1, 'Chargenartikel Prüfung', 'SUB-CB', 'Stk', 'Stk', 'Stk', 0, 3, 0, -1, -1)
+GO
+INSERT INTO ELBELORArtikelVarianten (Artikelnummer, Mandant, AuspraegungID, EANNummer) VALUES ('SUB-CB', 1, 0, NULL)
+GO
+INSERT INTO ELBELORChargen (Mandant, Artikel, AuspraegungId, Charge, Verfallsdatum, abaFreigabeStatus) VALUES (1, 'SUB-CB', 0, 'SUB-C3', '2027-03-31', 3)
+GO
+INSERT INTO ELBELORLagerplatzbestaende (Mandant, BestandsID, PlatzID, Artikelnummer, AuspraegungID, Charge, Bestand) VALUES (1, 905, 901, 'SUB-CB', 0, 'SUB-C3', 4)
+GO
+INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, Nks, Type, Nullable, Aktiv) VALUES (1, 902, 'Geprüft', 0, 1, -1, -1)
+GO
+INSERT INTO abaAnalysenMerkmale (Mandant, MerkmalID, Bezeichnung, Nks, Type, Nullable, Aktiv) VALUES (1, 903, 'Dichte', 1, 5, 0, -1)
+GO
+INSERT INTO abaArtikelAnalysenMerkmale (Mandant, Artikelnummer, MerkmalID, AuspraegungID, MDE, Aktiv) VALUES (1, 'SUB-CB', 902, 0, -1, -1)
+GO
+INSERT INTO abaArtikelAnalysenMerkmale (Mandant, Artikelnummer, MerkmalID, AuspraegungID, MDE, Aktiv) VALUES (1, 'SUB-CB', 903, 0, -1, -1)
+GO
 -- SUBCH: putting away into a bin (stock +1), batches asked (ChargenpflichtModus 1), analyses asked for every batch.
 INSERT INTO abaMdeBelegarten (Kennzeichen, Bezeichnung, IstLagerbewegung, Bestandswirkung, IstSollBeleg, Aktiv, AnzeigeGruppe, MengeArt, MultiBelegModus, ChargenpflichtModus, ChargenAnalysenModus, MitChargenAnalysen)
 VALUES ('SUBCH', 'Einlagerung Charge', -1, 1, 0, -1, NULL, 3, 0, 1, 1, -1)

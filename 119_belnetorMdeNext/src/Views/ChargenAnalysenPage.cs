@@ -364,9 +364,9 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
     }
     private async Task Submit()
     {
-        // The sign is flipped on every Bool analysis value at each submit, so a submit that fails
-        // validation and is retried flips it back; for example a checked value of 1 goes to -1,
-        // then to 1 on the next attempt.
+        // Every Bool analysis value is given the negative sign at each submit, so a submit that
+        // fails validation and is retried keeps it; for example a checked value of 1 goes to -1,
+        // and stays -1 on the next attempt.
         int factor = -1;
         try
         {
@@ -375,16 +375,16 @@ public partial class ChargenAnalysenPage : AndroidBackButtonContentPage
             while (IsBusy)
                 await Task.Delay(100);
             // A second submit after the first has passed validation is ignored, so it neither
-            // flips the signs back nor pops again.
+            // sets the signs again nor pops again.
             if (submitted) return;
             if (_mdeAnalysen.Any(a => a.Type == (short)MerkmalTyp.Bool))
             {
                 foreach (var item in _mdeAnalysen.Where(a => a.Type == (short)MerkmalTyp.Bool))
                 {
-                    // A null Bool value is treated as 0 before the sign flip, so an untouched
+                    // A null Bool value is treated as 0 before the sign is set, so an untouched
                     // checkbox is returned as 0 instead of null.
                     item.IstwertNum ??= 0;
-                    item.IstwertNum *= factor;
+                    item.IstwertNum = Math.Abs(item.IstwertNum.Value) * factor;
                 }
             }
             // Only text and number entries and date pickers are validated here; a checkbox never
