@@ -370,9 +370,9 @@ namespace belnetor.RENROZO.Chargen
 
         private static void LoadDetails(IDbConnection conn, IDbTransaction trans, short manId, WareneinsatzChargenItem item)
         {
-            item.PpsDetailsFertigmeldungen.AddRange(WareneinsatzChargenDetailsPpsData.Get(conn, trans, manId, WareneinsatzChargePpsRueckmeldungTyp.PpsRmTypFertigmeldung, new HashSet<int>() { item.BelID }, null));
-            // FM details are loaded for the whole order, while material details are loaded only
-            // for this link's input batch key.
+            item.PpsDetailsFertigmeldungen.AddRange(WareneinsatzChargenDetailsPpsData.Get(conn, trans, manId, WareneinsatzChargePpsRueckmeldungTyp.PpsRmTypFertigmeldung, new HashSet<int>() { item.BelID }, item.KeyValue));
+            // FM details are loaded only for this link's output batch key, material details only
+            // for its input batch key.
             item.PpsDetailsMaterial.AddRange(WareneinsatzChargenDetailsPpsData.Get(conn, trans, manId, WareneinsatzChargePpsRueckmeldungTyp.PpsRmTypMaterial, new HashSet<int>() { item.BelID }, item.WEKeyValue));
         }
     }

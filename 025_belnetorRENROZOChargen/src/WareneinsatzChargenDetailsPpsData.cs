@@ -41,7 +41,7 @@ namespace belnetor.RENROZO.Chargen
 
         public static void Save(IDbConnection conn, IDbTransaction trans, WareneinsatzChargenDetailsPpsItem item, WareneinsatzChargePpsRueckmeldungTyp rueckmeldungTyp)
         {
-            const string where = "Mandant = @Mandant and RueckmeldungID = @RueckmeldungID";
+            const string where = "Mandant = @Mandant and RueckmeldungID = @RueckmeldungID and KeyValue = @KeyValue";
             var q = SqlBuilder.GetSqlUpsertString<WareneinsatzChargenDetailsPpsItem>(conn, trans, GetTable(new[] { rueckmeldungTyp }), where);
 
             conn.Execute(q, item, trans);

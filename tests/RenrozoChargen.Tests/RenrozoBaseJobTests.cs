@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using belnetor.RENROZO;
 using belnetor.RENROZO.Chargen;
@@ -135,6 +136,23 @@ namespace RenrozoChargen.Tests
                 Assert.Equal(33.33m, Math.Round(links.Single(l => l.Charge == "C1" && l.WECharge == "M1").MengeMA, 2));
                 Assert.Contains(links, l => l.Charge == "C2" && l.WECharge == "M2");
                 // the tree itself (abaWareneinsatzFill*, 025/sql): WareneinsatzJobTests
+            }
+        }
+
+        // RNZ-06: the link C1 <- M1 of order 5001 (C1/C2 in one feedback, M1/M2 in another) loads only C1's finished-good
+        // detail; its deep save keeps MengeFM 20 and leaves C2's and M2's detail rows as they are.
+        [Fact]
+        public void Wareneinsatz_DeepSaveNurEigeneDetails()
+        {
+            using (var man = RenrozoDatabase.Open())
+            {
+                var conn = man.MainDevice.RealConnection();
+                WareneinsatzChargenData.Rebuild(conn, null, man.Id, "sa", true);
+                var item = WareneinsatzChargenData.Get(conn, null, man.Id, new HashSet<int> { 5001 }, "K-100::0::C1", "M-10::0::M1").Single();
+                Assert.Equal(new[] { "C1" }, item.PpsDetailsFertigmeldungen.Select(d => d.Charge).ToArray());
+                WareneinsatzChargenData.Save(conn, null, item, "sa", true);
+                Assert.Equal(20m, man.Scalar<decimal>("select MengeFM from abaWareneinsatzChargen where WareneinsatzID = @id", new { id = item.WareneinsatzID }));
+                Assert.Equal("C1,C2,M1,M2", man.Scalar<string>("select group_concat(Charge) from (select Charge from abaWareneinsatzChargenDetailsFM where BelID = 5001 union all select Charge from abaWareneinsatzChargenDetailsMA where BelID = 5001 order by 1)"));
             }
         }
 
